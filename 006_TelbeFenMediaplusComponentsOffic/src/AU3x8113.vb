@@ -1,0 +1,393 @@
+Imports EB = TelbeFen.Common.Exceptions
+Imports EF = TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileSystem
+Imports EC = TelbeFen.Mediaplus.Client.Plugin.Base.Component
+Imports CPW = TelbeFen.Mediaplus.Components.Office.V2016.Word
+Imports CPWT = TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.Tools
+Imports Tools = TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.Tools
+Imports Microsoft.Office.Interop
+Imports TelbeFen.Common.Exceptions
+Imports TelbeFen.Mediaplus.Client.Plugin.Base
+
+''' <summary>
+''' Runs one exercise step through the phases PreInit, Init, InitComplete, PreTest and
+''' TestComplete. Each phase relies on fields set by an earlier one, so the order of these
+''' overrides matters.
+''' </summary>
+Friend Class AU3x8113
+    Inherits AssignedUnitModel
+
+#Region " Private Members "
+
+    ''' <summary>
+    ''' Saved in PreInit before anything is changed. Init writes it into the document, and
+    ''' TestComplete restores it.
+    ''' </summary>
+    Private userParameters As Tools.UserParameters
+    ''' <summary>
+    ''' Stays Nothing until Init opens the working copy. InitComplete and PreTest read it
+    ''' without a null check.
+    ''' </summary>
+    Private document As Microsoft.Office.Interop.Word.Document = Nothing
+    Private ReadOnly documentManager As New Tools.DocumentManager
+    ''' <summary>
+    ''' Snapshot of the theme taken in InitComplete. PreTest compares the current theme against
+    ''' it.
+    ''' </summary>
+    Private initThemeProperties As Array
+
+#End Region
+
+#Region " Public MemBers "
+
+#Region " AssignedUnitModel MemBers "
+
+#Region " OVERRIDE "
+
+#End Region ' OVERRIDE
+
+#End Region ' AssignedUnitModel
+
+#Region " Guid "
+
+    Public Overrides ReadOnly Property Guid As System.Guid
+        Get
+        End Get
+    End Property
+
+#End Region ' Guid
+
+    ''' <summary>
+    ''' Shadows the base Paths with the Word-specific type, stored in pioPaths.
+    ''' </summary>
+    Protected Shadows Property Paths() As CPW.Component.Paths
+        Get
+            Return pioPaths
+        End Get
+        Set(ByVal value As CPW.Component.Paths)
+            pioPaths = value
+        End Set
+    End Property
+#Region " PreInit "
+
+    ''' <summary>
+    ''' Any exit that is not an exception must pass through FinTrace. That keeps each DebutTrace
+    ''' paired with a closing trace entry.
+    ''' </summary>
+    Public Overrides Function PreInit() As AssignedUnit.ReadyState
+        CPWT.TraceHelp.DebutTrace(Me.GetType.ToString(), "PreInit")
+
+        Try
+            Dim ir = CPW.My.Component.PreInit.IsValidApplication(Me.Resources)
+
+            ' An invalid application returns here before the folder is emptied. Nothing on
+            ' disk changes in that case.
+            If ir.ReadyState <> AssignedUnit.ReadyState.enuReadyState.OK Then
+                CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
+                Return ir
+            End If
+
+            ' Clears the folder before Init copies into it, so files left by an earlier run
+            ' are not reopened.
+            EF.EmptyTheFolder(Me.Paths(Me.Resources, False))
+
+            CPW.My.Component.PreInit.CommonTasks(Me.Resources.ApplicationProcessName, Me.Resources, Nothing)
+
+            ' Must run after CommonTasks and before Init changes any Word settings. Otherwise
+            ' the values saved here would not be the learner's own.
+            Me.userParameters = CPW.My.Component.PreInit.SaveUserParameters(Me.Resources)
+
+        Catch ex As EB.WindowsApplicationException
+            CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
+            Throw
+
+        Catch ex As Exception
+            ' Any other failure is wrapped with this class's PreInit number. A logged error
+            ' then identifies both the step and the phase.
+            Dim ex2 As New EB.WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase de pré - initialisation de la classe : ", Me.GetType.ToString()), ex)
+            ex2.ErrorNumber = enuExceptionNumber.AU3x8113_PreInit_Error
+            Trace.TraceError(String.Concat("Error : ", ex2.ToString))
+            CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
+            Throw ex2
+        End Try
+
+        CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
+        Return MyBase.PreInit
+    End Function
+
+#End Region ' PreInit
+
+#Region " Init "
+
+    ''' <summary>
+    ''' Works on a copy of the source file, so the learner edits the copy and the source stays
+    ''' unchanged.
+    ''' </summary>
+    Public Overrides Function Init() As AssignedUnit.ReadyState
+        CPWT.TraceHelp.DebutTrace(Me.GetType.ToString(), "Init")
+
+        Dim fi As EC.FileInfos
+
+        Try
+            Dim fos As New EC.FolderInfos With {
+                .SourceFolder = Paths.SourceFilePath,
+                .DestinationFolder = Paths.WorkingFolder(Resources)
+            }
+
+            fi = New EC.FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
+
+            fos.FileInfosList.Add(fi)
+
+            EF.FileCopy(fos)
+
+            ' The path is built from the same resource name used for the copy's destination.
+            ' Both must use the same key for the opened file to be the copy.
+            Me.document = CPW.My.Component.ApplicationManager.Application.Documents.Open(Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")))
+
+            ' Activated so that the view and parameter calls below act on this document.
+            Me.document.Activate()
+
+            CPW.My.Component.Init.ManageInitialView(Paths)
+
+            CPW.My.Component.Init.SaveParamDocument(Me.userParameters)
+
+            CPW.My.Component.Init.FinalTasks(Me.Resources, Me.Paths)
+
+        Catch ex As EB.WindowsApplicationException
+            CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "Init")
+            Throw
+
+        Catch ex As Exception
+            Dim ex2 As New EB.WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase d'initialisation de la classe : ", Me.GetType.ToString()), ex)
+            ex2.ErrorNumber = enuExceptionNumber.AU3x8113_Init_Error
+            Trace.TraceError(String.Concat("Error : ", ex2.ToString))
+            CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "Init")
+            Throw ex2
+
+        Finally
+            fi = Nothing
+        End Try
+
+        CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "Init")
+        Return MyBase.Init
+    End Function
+
+#End Region ' Init
+
+#Region " InitComplete "
+
+    ''' <summary>
+    ''' Records the state the learner starts from. PreTest compares against these values later.
+    ''' </summary>
+    Public Overrides Function InitComplete() As AssignedUnit.ReadyState
+        Dim ot = New Tools.OfficeTheme
+        CPWT.TraceHelp.DebutTrace(Me.GetType.ToString(), "InitComplete")
+
+        Try
+            ' If Init did not set document, this line throws a NullReferenceException. That is
+            ' wrapped as InitComplete_Error.
+            Me.documentManager.ParagraphsCount = document.Paragraphs.Count
+            Me.initThemeProperties = ot(document.DocumentTheme)
+        Catch ex As EB.WindowsApplicationException
+            CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "InitComplete")
+            Throw
+
+        Catch ex As Exception
+            Dim ex2 As New EB.WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase d'initialisation de la classe : ", Me.GetType.ToString()), ex)
+            ex2.ErrorNumber = enuExceptionNumber.AU3x8113_InitComplete_Error
+            Trace.TraceError(String.Concat("Error : ", ex2.ToString))
+            CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "InitComplete")
+            Throw ex2
+
+        Finally
+
+        End Try
+
+        CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "InitComplete")
+        Return MyBase.InitComplete
+
+    End Function
+
+#End Region  ' InitComplete
+
+#Region " PreTest "
+
+    ''' <summary>
+    ''' Checks stop at the first result that is not OK, and that result is returned. Later
+    ''' checks do not run, so their order decides which message the learner sees.
+    ''' </summary>
+    Public Overrides Function PreTest() As AssignedUnit.ReadyState
+        Dim iravm As AssignedUnit.ReadyState
+
+        CPWT.TraceHelp.DebutTrace(Me.GetType.ToString(), "PreTest")
+
+        Try
+            iravm = CPW.My.Component.PreTest.CommonTasks(Me.Resources, False)
+            If iravm.ReadyState <> AssignedUnit.ReadyState.enuReadyState.OK Then
+                CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
+                Return iravm
+            End If
+
+            CPW.My.Component.ApplicationManager.Activate()
+
+            iravm = CPW.My.Component.PreTest.GetDocument(Me.Resources, document, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
+            If iravm.ReadyState <> AssignedUnit.ReadyState.enuReadyState.OK Then
+                CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
+                Return iravm
+
+            End If
+
+            iravm = CPW.My.Component.PreTest.IsDocumentActive(Resources, document)
+            If iravm.ReadyState <> AssignedUnit.ReadyState.enuReadyState.OK Then
+                CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
+                Return iravm
+
+            End If
+
+            iravm = CPW.My.Component.PreTest.ViewIncorrect(Me.Resources)
+            If iravm.ReadyState <> AssignedUnit.ReadyState.enuReadyState.OK Then
+                CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
+                Return iravm
+
+            End If
+
+            ' Both bookmarks "e01" and "s01" are passed in one call.
+            iravm = CPW.My.Component.PreTest.BookmarkExists(Resources, document, {"e01", "s01"})
+            If iravm.ReadyState <> AssignedUnit.ReadyState.enuReadyState.OK Then
+                CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
+                Return iravm
+
+            End If
+
+            ' Compared against the count stored in documentManager during InitComplete.
+            iravm = CPW.My.Component.PreTest.IsNumberparagraphOK(Resources, document, Me.documentManager)
+            If iravm.ReadyState <> AssignedUnit.ReadyState.enuReadyState.OK Then
+                CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
+                Return iravm
+
+            End If
+
+            ' Compared against the theme snapshot from InitComplete, not against a fixed
+            ' value.
+            iravm = CPW.My.Component.PreTest.isCorrectTheme(Resources, initThemeProperties, document.DocumentTheme)
+            If iravm.ReadyState <> AssignedUnit.ReadyState.enuReadyState.OK Then
+                CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
+                Return iravm
+
+            End If
+
+        Catch ex As EB.WindowsApplicationException
+            CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
+            Throw
+
+        Catch ex As Exception
+            Dim ex2 As New EB.WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase de pré-test de la classe : ", Me.GetType.ToString()), ex)
+            ex2.ErrorNumber = enuExceptionNumber.AU3x8113_PreTest_Error
+            Trace.TraceError(String.Concat("Error : ", ex2.ToString))
+            CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
+            Throw ex2
+
+        Finally
+
+        End Try
+
+        CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
+        Return MyBase.PreTest
+    End Function
+
+#End Region ' PreTest
+
+#Region " Test "
+
+#End Region
+
+#Region " TestComplete "
+
+    Public Overrides Function TestComplete() As AssignedUnit.ReadyState
+        ' Déclarations
+        Dim iravm As AssignedUnit.ReadyState
+
+        CPWT.TraceHelp.DebutTrace(Me.GetType.ToString(), "TestComplete")
+
+        Try
+
+            ' When the result is NotOK, open files are closed first. A failed close takes
+            ' precedence over the NotOK result. Any other non-OK state returns without closing
+            ' anything.
+            iravm = CPW.My.Component.TestComplete.CommonTasks(Me.Resources, False)
+            If iravm.ReadyState <> AssignedUnit.ReadyState.enuReadyState.OK Then
+                If iravm.ReadyState = AssignedUnit.ReadyState.enuReadyState.NotOK Then
+                    Dim iravmClose As AssignedUnit.ReadyState = CPW.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Resources), Me.Paths(Me.Resources, False), Resources)
+                    If iravmClose.ReadyState <> AssignedUnit.ReadyState.enuReadyState.OK Then
+                        CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
+                        Return iravmClose
+                    End If
+                End If
+                CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
+                Return iravm
+            End If
+
+            ' Runs while the working file is still open, before it is closed on the next line.
+            CPW.My.Component.TestComplete.RestoreParamDocument(Me.userParameters)
+
+            CPW.My.Component.TestComplete.CloseWorkingFile(Me.Resources, 1)
+
+            iravm = CPW.My.Component.TestComplete.CloseOtherFiles(Me.Resources)
+            If iravm.ReadyState <> AssignedUnit.ReadyState.enuReadyState.OK Then
+                CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
+                Return iravm
+            End If
+
+            ' Restores the settings saved in PreInit only after the working file and other
+            ' files have been closed.
+            CPW.My.Component.TestComplete.RestoreUserParameters(Me.userParameters)
+
+            ' Runs on the success path as well, so the working and step folders are left with
+            ' no open files.
+            iravm = CPW.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Resources), Me.Paths(Me.Resources, False), Resources)
+            If iravm.ReadyState <> AssignedUnit.ReadyState.enuReadyState.OK Then
+                CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
+                Return iravm
+            End If
+
+            iravm = CPW.My.Component.TestComplete.FinalTasks(Me.Resources)
+            If iravm.ReadyState <> AssignedUnit.ReadyState.enuReadyState.OK Then
+                CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
+                Return iravm
+            End If
+
+        Catch ex As EB.WindowsApplicationException
+            CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
+            Throw
+
+        Catch ex As Exception
+            Dim ex2 As New EB.WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase du testcomplete de la classe : ", Me.GetType.ToString()), ex)
+            ex2.ErrorNumber = enuExceptionNumber.AU3x8113_TestComplete_Error
+            Trace.TraceError(String.Concat("Error : ", ex2.ToString))
+            CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
+            Throw ex2
+
+        End Try
+
+        CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
+        Return MyBase.TestComplete
+
+    End Function
+
+#End Region ' TestComplete
+
+#End Region
+
+    ''' <summary>
+    ''' One number per phase, running consecutively from 74521307 for PreInit to 74521312 for
+    ''' TestComplete.
+    ''' </summary>
+    Private Enum enuExceptionNumber As Integer
+        AU3x8113_PreInit_Error = 74521307
+        AU3x8113_Init_Error = 74521308
+        AU3x8113_InitComplete_Error = 74521309
+        AU3x8113_PreTest_Error = 74521310
+        AU3x8113_Test_Error = 74521311
+        AU3x8113_TestComplete_Error = 74521312
+    End Enum
+
+End Class

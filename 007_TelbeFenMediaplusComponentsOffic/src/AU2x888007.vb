@@ -1,0 +1,250 @@
+Imports TelbeFen.Mediaplus.Components.Office.V2016.Powerpoint.AssignedUnits.Tools
+Imports TelbeFen.Mediaplus.Components.Office.V2016.Powerpoint.Component
+Imports TelbeFen.Common.Exceptions
+Imports TelbeFen.Mediaplus.Client.Plugin.Interfaces.V1
+Imports TelbeFen.Mediaplus.Client.Plugin.Interfaces.V1.AssignedUnit
+Imports TelbeFen.Mediaplus.Components.Office.V2016.Powerpoint.AssignedUnits.My.Component
+Imports TelbeFen.Mediaplus.Client.Plugin.Base.V1.AssignedUnit
+
+''' <summary>
+''' Scoring step of type Html. PreInit checks the exercise file and opens the viewer, and Init
+''' loads the file into it. Test reads the animation's answer, and TestComplete closes the
+''' viewer.
+''' </summary>
+Friend Class AU2x888007
+
+    Inherits AssignedUnitModel
+
+#Region "Constants declarations"
+
+    ''' <summary>
+    ''' Each phase throws its own number, so a reported error names the failing step. This class
+    ''' uses 74532189 to 74532194, and AU2x888008 continues from 74532195, so new values must
+    ''' not overlap either range.
+    ''' </summary>
+    Private Enum enuexceptionnumber
+
+        AU2x888007_preinit_error = 74532189
+        AU2x888007_init_error = 74532190
+        AU2x888007_initcomplete_error = 74532191
+
+        AU2x888007_pretest_error = 74532192
+        AU2x888007_test_error = 74532193
+        AU2x888007_testcomplete_error = 74532194
+    End Enum
+
+#End Region
+
+#Region "Shared variables "
+
+#End Region
+
+#Region "Class variables "
+
+#End Region
+
+#Region "Properties"
+
+    Public Overrides ReadOnly Property Type() As enuAuType
+        Get
+            Return enuAuType.Html
+        End Get
+
+    End Property
+
+    Public Overrides ReadOnly Property Guid() As System.Guid
+        Get
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Casts the inherited pioPaths. If it holds another type, the cast throws, and PreInit
+    ''' reports that under its own error number.
+    ''' </summary>
+    Protected Property Paths() As Component.Paths
+        Get
+            Return CType(pioPaths, Component.Paths)
+        End Get
+        Set(ByVal Value As Component.Paths)
+            pioPaths = Value
+        End Set
+    End Property
+
+#End Region
+
+#Region "Methods"
+
+    Public Overrides Function PreInit() As Client.Plugin.Base.AssignedUnit.ReadyState
+        Dim localReadyState As Client.Plugin.Base.AssignedUnit.ReadyState
+        Dim localcommon As New Tools.Common
+        ' Every exit path below calls FinTrace, so each DebutTrace stays paired even when an
+        ' exception leaves the method.
+        DebutTrace(Me.GetType.ToString, "PreInit")
+        Try
+
+            ' Builds the same URL as Init: the base animated URI, then the reference folder,
+            ' then the container file name. Changing a resource key here but not in Init makes
+            ' Init load a file that was never checked.
+            localReadyState = My.Component.PreInit.IsHtmlFileExist(localcommon.CombineUrl(Paths.BaseAnimatedAusUri, New String() {Resources.GetStringValue("Var_AnimComp_Reference"), Resources.GetStringValue("HtmlContainer_FileName")}), Resources)
+
+            ' When the file is missing, the check's own state is returned before the viewer is
+            ' created and without calling MyBase.PreInit.
+            If (localReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+                FinTrace(Me.GetType.ToString, "PreInit")
+                Return localReadyState
+            End If
+
+            ' Runs only after the file check passes. Init, Test and TestComplete all use the
+            ' viewer created here.
+            ApplicationManager.InitHtmlContainer(Resources.Title)
+
+
+        Catch excep As WindowsApplicationException
+            ' Errors that already carry a number are rethrown with Throw, so their number and
+            ' stack trace stay intact.
+            FinTrace(Me.GetType.ToString, "PreInit")
+            Throw
+
+        Catch excep As Exception
+            ' Any other failure is wrapped with this phase's number and traced before it
+            ' leaves the method.
+            Dim ex As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, excep)
+            ex.ErrorNumber = enuexceptionnumber.AU2x888007_preinit_error
+            Trace.TraceError("Error : " & ex.ToString)
+            FinTrace(Me.GetType.ToString, "PreInit")
+            Throw ex
+
+        End Try
+        FinTrace(Me.GetType.ToString, "PreInit")
+        Return MyBase.PreInit()
+    End Function
+
+    Public Overrides Function Init() As Client.Plugin.Base.AssignedUnit.ReadyState
+        Dim localcommon As New Tools.Common
+        DebutTrace(Me.GetType.ToString, "Init")
+        Try
+            ' Needs the viewer created in PreInit; without it, this call fails and is reported
+            ' as the init error.
+            ApplicationManager.HtmlContainer.SetContentPath(localcommon.CombineUrl(Paths.BaseAnimatedAusUri, New String() {Resources.GetStringValue("Var_AnimComp_Reference"), Resources.GetStringValue("HtmlContainer_FileName")}))
+
+        Catch excep As WindowsApplicationException
+            FinTrace(Me.GetType.ToString, "Init")
+            Throw
+
+        Catch excep As Exception
+            Dim ex As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, excep)
+            ex.ErrorNumber = enuexceptionnumber.AU2x888007_init_error
+            Trace.TraceError("Error : " & ex.ToString)
+            FinTrace(Me.GetType.ToString, "Init")
+            Throw ex
+
+        Finally
+            localcommon = Nothing
+        End Try
+        FinTrace(Me.GetType.ToString, "Init")
+        Return MyBase.Init()
+    End Function
+
+    Public Overrides Function InitComplete() As Client.Plugin.Base.AssignedUnit.ReadyState
+        DebutTrace(Me.GetType.ToString, "InitComplete")
+        Try
+            ' Set through the type rather than an instance, so any other code reading this
+            ' member sees the value.
+            My.Component.InitComplete.testSave = False
+
+        Catch excep As WindowsApplicationException
+            FinTrace(Me.GetType.ToString, "InitComplete")
+            Throw
+
+        Catch excep As Exception
+            Dim ex As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, excep)
+            ex.ErrorNumber = enuexceptionnumber.AU2x888007_initcomplete_error
+            Trace.TraceError("Error : " & ex.ToString)
+            FinTrace(Me.GetType.ToString, "InitComplete")
+            Throw ex
+
+        End Try
+        FinTrace(Me.GetType.ToString, "InitComplete")
+        Return MyBase.InitComplete()
+    End Function
+
+    Public Overrides Function PreTest() As Client.Plugin.Base.AssignedUnit.ReadyState
+        DebutTrace(Me.GetType.ToString, "PreTest")
+        Try
+        Catch excep As WindowsApplicationException
+            FinTrace(Me.GetType.ToString, "PreTest")
+            Throw
+
+        Catch excep As Exception
+            Dim ex As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, excep)
+            ex.ErrorNumber = enuexceptionnumber.AU2x888007_pretest_error
+            Trace.TraceError("Error : " & ex.ToString)
+            FinTrace(Me.GetType.ToString, "PreTest")
+            Throw ex
+
+        End Try
+        FinTrace(Me.GetType.ToString, "PreTest")
+
+        Return MyBase.PreTest()
+    End Function
+
+    Public Overrides Function Test(ByRef result As Client.Plugin.Interfaces.AssignedUnit.Result) As Client.Plugin.Base.AssignedUnit.ReadyState
+        DebutTrace(Me.GetType.ToString, "Test")
+        Try
+            ' result is ByRef, so the caller's object is replaced even if a later line throws.
+            result = New Client.Plugin.Interfaces.AssignedUnit.Result
+
+            ' The animation's Bravo variable decides the score. A value converting to True
+            ' gives 100, and Nothing converts to False and gives 0. A string such as "yes"
+            ' cannot convert, so it throws and is reported as the test error.
+            result.Score = If(CBool(ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", New Object() {"Bravo"})), 100, 0)
+            ' Score is only ever 0 or 100 here, so checking for 0 selects the failure message.
+            If result.Score = 0 Then
+                result.Message = Resources.GetBaseStringValue("Html_Response_A_AnimComp")
+            Else
+                result.Message = Resources.GetBaseStringValue("Html_WellDone_AnimComp")
+            End If
+
+        Catch excep As WindowsApplicationException
+            FinTrace(Me.GetType.ToString, "Test")
+            Throw
+
+        Catch excep As Exception
+            Dim ex As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, excep)
+            ex.ErrorNumber = enuexceptionnumber.AU2x888007_test_error
+            Trace.TraceError("Error : " & ex.ToString)
+            FinTrace(Me.GetType.ToString, "Test")
+            Throw ex
+
+        End Try
+        FinTrace(Me.GetType.ToString, "Test", "Ok")
+        ' Returns Ready directly instead of calling MyBase.Test.
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+
+    End Function
+
+    Public Overrides Function TestComplete() As Client.Plugin.Base.AssignedUnit.ReadyState
+        DebutTrace(Me.GetType.ToString, "TestComplete")
+        Try
+            ' Closes the viewer opened in PreInit.
+            ApplicationManager.CloseHtmlContainer()
+        Catch excep As WindowsApplicationException
+            FinTrace(Me.GetType.ToString, "TestComplete")
+            Throw
+
+        Catch excep As Exception
+            Dim ex As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, excep)
+            ex.ErrorNumber = enuexceptionnumber.AU2x888007_testcomplete_error
+            Trace.TraceError("Error : " & ex.ToString)
+            FinTrace(Me.GetType.ToString, "TestComplete")
+            Throw ex
+
+        End Try
+
+        FinTrace(Me.GetType.ToString, "TestComplete")
+        Return MyBase.TestComplete()
+    End Function
+
+#End Region
+
+End Class

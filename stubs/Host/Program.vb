@@ -12,7 +12,7 @@ Imports TelbeFen.Mediaplus.Client.Plugin.Interfaces.Component.XmlConfig
 Imports TelbeFen.Mediaplus.Client.Plugin.Interfaces.V1.Component
 Imports ComponentManager = TelbeFen.Mediaplus.Client.Plugin.Base.V1.Component.Manager
 
-Module Program
+Public Module Program
 
     Function Main(ByVal args As String()) As Integer
         If args.Length <> 1 Then
@@ -45,16 +45,9 @@ Module Program
         Return 0
     End Function
 
-    ''' <summary>Creates the component's Manager, starts it and reads the commands test, next, again, quit.</summary>
+    ''' <summary>Starts the component, then reads the commands test, next, again, quit.</summary>
     Private Function RunComponent(ByVal config As ComponentConfiguration) As Integer
-        Dim component As Assembly = Assembly.LoadFrom(config.Assembly)
-        Dim managerType As Type = component.GetTypes().First(Function(t) GetType(ComponentManager).IsAssignableFrom(t) AndAlso Not t.IsAbstract)
-        Using manager As ComponentManager = CType(Activator.CreateInstance(managerType, True), ComponentManager)
-            AddHandler manager.PhaseEnded, Sub(phase As String, state As ReadyState) Console.WriteLine("AU " & manager.CurrentAU.Id & " " & phase & ": " & state.ReadyState.ToString())
-            AddHandler manager.MessageShown, Sub(content As MessageBoxContent) Console.WriteLine("Message [" & content.Title & "] " & content.Message)
-            AddHandler manager.Tested, Sub(result As Result) Console.WriteLine("Score: " & result.Score & Environment.NewLine & "Message: " & result.Message)
-            AddHandler manager.ExceptionThrown, Sub(text As String) Console.WriteLine("Exception: " & text)
-            manager.Start(config)
+        Using manager As ComponentManager = StartComponent(config, Console.Out)
             Do
                 System.Windows.Forms.Application.DoEvents()
                 Console.WriteLine(If(manager.CurrentAU Is Nothing, "(no assigned unit)", "AU " & manager.CurrentAU.Id) & " - test, next, again or quit?")
@@ -74,6 +67,22 @@ Module Program
             Loop
         End Using
         Return 0
+    End Function
+
+    ''' <summary>
+    ''' Loads the component's assembly, creates its Manager (the subclass of the SDK's component
+    ''' Manager), prints what it reports to output, and starts it: its first assigned unit is ready.
+    ''' </summary>
+    Public Function StartComponent(ByVal config As ComponentConfiguration, ByVal output As TextWriter) As ComponentManager
+        Dim component As Assembly = Assembly.LoadFrom(config.Assembly)
+        Dim managerType As Type = component.GetTypes().First(Function(t) GetType(ComponentManager).IsAssignableFrom(t) AndAlso Not t.IsAbstract)
+        Dim manager As ComponentManager = CType(Activator.CreateInstance(managerType, True), ComponentManager)
+        AddHandler manager.PhaseEnded, Sub(phase As String, state As ReadyState) output.WriteLine("AU " & manager.CurrentAU.Id & " " & phase & ": " & state.ReadyState.ToString())
+        AddHandler manager.MessageShown, Sub(content As MessageBoxContent) output.WriteLine("Message [" & content.Title & "] " & content.Message)
+        AddHandler manager.Tested, Sub(result As Result) output.WriteLine("Score: " & result.Score & Environment.NewLine & "Message: " & result.Message)
+        AddHandler manager.ExceptionThrown, Sub(text As String) output.WriteLine("Exception: " & text)
+        manager.Start(config)
+        Return manager
     End Function
 
 End Module

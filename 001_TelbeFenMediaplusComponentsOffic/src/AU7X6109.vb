@@ -3,7 +3,7 @@ Imports System.Reflection
 Imports TelbeFen.Mediaplus.Client.Plugin
 Imports TelbeFen.Mediaplus.Client.Plugin.Base
 Imports TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit
-Imports Interop = Microsoft.Office.Interop
+Imports OfficeInterop = Microsoft.Office.Interop
 Imports TelbeFen.Mediaplus.Components.Office.V2013.Outlook.AssignedUnits.Tools
 Imports TelbeFen.Mediaplus.Client.Plugin.Base.Component
 Imports TelbeFen.Common.Exceptions
@@ -84,19 +84,19 @@ Friend Class AU7x6109
 
             'Lancement des tâches Pré Init
             oResult = My.Component.PreInit.initAU(Resources)
-            If oResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If oResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return oResult
             End If
 
             'Test de la précense de l'application
             oResult = My.Component.PreInit.IsValidApplication
-            If oResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If oResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return oResult
             End If
 
             'Test si la dialogBox existe
             oResult = My.Component.PreInit.IsDialogBoxClosed()
-            If oResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If oResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return oResult
             End If
 
@@ -105,7 +105,7 @@ Friend Class AU7x6109
 
             'Lancement des tâches Pré Init communes
             oResult = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Paths)
-            If oResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If oResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return oResult
             End If
 
@@ -114,7 +114,7 @@ Friend Class AU7x6109
             DirectCast(pioResources, ResourceManager).DefaultStoreType = oCommon.getCurrentAccountType()
 
             oResult = My.Component.PreInit.isCorrectAccount()
-            If oResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If oResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return oResult
             End If
 
@@ -123,11 +123,11 @@ Friend Class AU7x6109
             '---------------------------------------------------------------------
 
             'Crée la racine et les dossiers
-            oCommon.displayExplorer(Interop.Outlook.OlDefaultFolders.olFolderInbox, Interop.Outlook.OlWindowState.olMaximized)
+            oCommon.displayExplorer(OfficeInterop.Outlook.OlDefaultFolders.olFolderInbox, OfficeInterop.Outlook.OlWindowState.olMaximized)
 
             'Lancement des tâches finales
             oResult = My.Component.PreInit.FinalTasks()
-            If oResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If oResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.finTrace(Me.GetType().ToString, "PreInit")
                 Return oResult
             End If
@@ -160,7 +160,7 @@ Friend Class AU7x6109
     ''' </summary>
     Public Overrides Function Init() As AssignedUnit.ReadyState
         Dim oResult As AssignedUnit.ReadyState
-        Dim oMAPIFolder As Interop.Outlook.MAPIFolder = Nothing
+        Dim oMAPIFolder As OfficeInterop.Outlook.MAPIFolder = Nothing
         Dim oFileInfos As FileInfos
         Dim oFoldInfos, oOtherFoldInfos As FolderInfos
 
@@ -169,7 +169,7 @@ Friend Class AU7x6109
         Try
 
             oResult = My.Component.Init.CommonTasks()
-            If oResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If oResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.finTrace(Me.GetType().ToString, "Init")
                 Return oResult
             End If
@@ -187,8 +187,8 @@ Friend Class AU7x6109
             Client.Plugin.Base.Component.FileSystem.FileCopy(oFoldInfos, False)
 
             ' The folder is created before it is fetched, so the get below finds it.
-            jalralorManager.createJalralorExerciseFolder(Interop.Outlook.OlDefaultFolders.olFolderInbox)
-            oMAPIFolder = jalralorManager.getJalralorExerciseFolder(Interop.Outlook.OlDefaultFolders.olFolderInbox)
+            jalralorManager.createJalralorExerciseFolder(OfficeInterop.Outlook.OlDefaultFolders.olFolderInbox)
+            oMAPIFolder = jalralorManager.getJalralorExerciseFolder(OfficeInterop.Outlook.OlDefaultFolders.olFolderInbox)
             jalralorManager.createJalralorItems(oMAPIFolder, Paths)
 
             oCommon.displayFolder(oMAPIFolder)
@@ -223,15 +223,15 @@ Friend Class AU7x6109
     ''' </summary>
     Public Overrides Function InitComplete() As AssignedUnit.ReadyState
         Dim oResult As AssignedUnit.ReadyState
-        Dim oMail As Interop.Outlook.MailItem = Nothing
-        Dim oMAPIFolder As Interop.Outlook.MAPIFolder = Nothing
+        Dim oMail As OfficeInterop.Outlook.MailItem = Nothing
+        Dim oMAPIFolder As OfficeInterop.Outlook.MAPIFolder = Nothing
 
         TraceHelp.debutTrace(Me.GetType().ToString, "InitComplete")
 
         Try
 
             oResult = My.Component.InitComplete.CommonTasks()
-            If oResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If oResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.finTrace(Me.GetType().ToString, "InitComplete")
                 Return oResult
             End If
@@ -244,13 +244,13 @@ Friend Class AU7x6109
             ' because Init ends by displaying it. The two steps must keep that order.
             jalralorManager.applyFolderView("JALRALOR", My.Component.ApplicationManager.Application.ActiveExplorer.CurrentFolder, JalralorFolderManager.viewType.messageView, JalralorFolderManager.sort.byReceivedDate, True)
 
-            oMAPIFolder = jalralorManager.getJalralorExerciseFolder(Interop.Outlook.OlDefaultFolders.olFolderInbox)
+            oMAPIFolder = jalralorManager.getJalralorExerciseFolder(OfficeInterop.Outlook.OlDefaultFolders.olFolderInbox)
             ' The tag "mail-4" must match the one checked in PreTest and the subject resource
             ' used by closeAllResponseWindow.
             oMail = jalralorManager.getObjectTaggedFromFolder("mail-4", oMAPIFolder)
             oMail.Display()
             oMail.GetInspector.Activate()
-            oMail.GetInspector.WindowState = Interop.Outlook.OlWindowState.olMaximized
+            oMail.GetInspector.WindowState = OfficeInterop.Outlook.OlWindowState.olMaximized
 
             'Recupere le sujet du mail qui servira de base pour l'identification
             'des fenetre de réponse
@@ -266,7 +266,7 @@ Friend Class AU7x6109
 
             'Lancement des tâches finales
             oResult = My.Component.InitComplete.FinalTasks()
-            If oResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If oResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.finTrace(Me.GetType().ToString, "InitComplete")
                 Return oResult
             End If
@@ -296,40 +296,40 @@ Friend Class AU7x6109
     ''' </summary>
     Public Overrides Function PreTest() As AssignedUnit.ReadyState
         Dim oResult As AssignedUnit.ReadyState
-        Dim oMAPIFolder As Interop.Outlook.MAPIFolder = Nothing
-        Dim oMail As Interop.Outlook.MailItem = Nothing
+        Dim oMAPIFolder As OfficeInterop.Outlook.MAPIFolder = Nothing
+        Dim oMail As OfficeInterop.Outlook.MailItem = Nothing
 
         TraceHelp.debutTrace(Me.GetType().ToString, "PreTest")
 
         Try
 
             oResult = My.Component.PreTest.CommonTasks()
-            If oResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If oResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return oResult
             End If
 
             oResult = My.Component.PreTest.hasExplorer()
-            If oResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If oResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return oResult
             End If
 
             My.Component.ApplicationManager.Activate(False)
 
-            oMAPIFolder = jalralorManager.getJalralorExerciseFolder(Interop.Outlook.OlDefaultFolders.olFolderInbox)
+            oMAPIFolder = jalralorManager.getJalralorExerciseFolder(OfficeInterop.Outlook.OlDefaultFolders.olFolderInbox)
 
             oResult = My.Component.PreTest.FolderExists(oMAPIFolder)
-            If oResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If oResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return oResult
             End If
 
             oResult = My.Component.PreTest.isJalralorFolderNumberItemsCorrect(oMAPIFolder)
-            If oResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If oResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return oResult
             End If
 
             ' Grading depends on mail-4, so PreTest stops here if it is missing.
             oResult = My.Component.PreTest.hasCorrectItemInFolder("mail-4", oMAPIFolder, True)
-            If oResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If oResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return oResult
             End If
 
@@ -339,7 +339,7 @@ Friend Class AU7x6109
 
             'Lancement des tâches finales
             oResult = My.Component.PreTest.FinalTasks()
-            If oResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If oResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.finTrace(Me.GetType().ToString, "PreTest")
                 Return oResult
             End If
@@ -367,9 +367,9 @@ Friend Class AU7x6109
     ''' message and returns.
     ''' </summary>
     Public Overrides Function Test(ByRef result As Interfaces.AssignedUnit.Result) As AssignedUnit.ReadyState
-        Dim oMailItem As Interop.Outlook.MailItem = Nothing
-        Dim oInspectorMailItem As Interop.Outlook.MailItem = Nothing
-        Dim oMailItemResponseList As List(Of Interop.Outlook.MailItem)
+        Dim oMailItem As OfficeInterop.Outlook.MailItem = Nothing
+        Dim oInspectorMailItem As OfficeInterop.Outlook.MailItem = Nothing
+        Dim oMailItemResponseList As List(Of OfficeInterop.Outlook.MailItem)
         Dim oStrToAddList As New List(Of String)
 
 
@@ -382,7 +382,7 @@ Friend Class AU7x6109
             If DirectCast(pioResources, ResourceManager).DefaultStoreType = Tools.Common.enuAccountType.None Then
                 result.Score = 0
                 result.Message = pioResources.GetStringValue("Html_Response_A_NoAccount")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'Récupération de(s) la fenêtre(s) de réponse ouverte(s)
@@ -396,11 +396,11 @@ Friend Class AU7x6109
             If oMailItemResponseList.Count = 0 Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             ElseIf oMailItemResponseList.Count > 1 Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             Else
 
                 oInspectorMailItem = oMailItemResponseList.Item(0)
@@ -420,7 +420,7 @@ Friend Class AU7x6109
                     Not oStrToAddList.Contains(My.Component.Resources.AuResources.GetStringValue("contact-5_property_name").ToLower.Replace(" ", ""))) Then
                     result.Score = 0
                     result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
-                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
                 ' After the same normalization, Cc must equal contact-4 exactly. A second Cc
                 ' recipient fails, and so does an empty Cc (Nothing), with the same message B
@@ -429,12 +429,12 @@ Friend Class AU7x6109
                     If Not (oInspectorMailItem.CC.ToLower.Replace(" ", "") = My.Component.Resources.AuResources.GetStringValue("contact-4_property_name").ToLower.Replace(" ", "")) Then
                         result.Score = 0
                         result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
-                        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                     End If
                 Else
                     result.Score = 0
                     result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
-                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
 
                 ' This is reached only when there is exactly one reply, all four To contacts
@@ -461,7 +461,7 @@ Friend Class AU7x6109
         End Try
 
         TraceHelp.finTrace(Me.GetType().ToString, "Test")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     ''' <summary>
@@ -470,17 +470,17 @@ Friend Class AU7x6109
     ''' </summary>
     Public Overrides Function TestComplete() As AssignedUnit.ReadyState
         Dim oResult As AssignedUnit.ReadyState
-        Dim oMAPIFolder As Interop.Outlook.MAPIFolder = Nothing
+        Dim oMAPIFolder As OfficeInterop.Outlook.MAPIFolder = Nothing
 
         TraceHelp.debutTrace(Me.GetType().ToString, "TestComplete")
 
         Try
 
             oResult = My.Component.TestComplete.CommonTasks()
-            If oResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If oResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' When the unit was not closed, the saved registry values are still restored
                 ' before returning. On AuClosed they are left as they are.
-                If oResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.AuClosed Then
+                If oResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     My.Component.TestComplete.RestoreRegistryValues(oUserParameters)
                 End If
                 Return oResult
@@ -492,7 +492,7 @@ Friend Class AU7x6109
 
             closeAllResponseWindow()
 
-            jalralorManager.deleteJalralorView(jalralorManager.getJalralorExerciseFolder(Interop.Outlook.OlDefaultFolders.olFolderInbox))
+            jalralorManager.deleteJalralorView(jalralorManager.getJalralorExerciseFolder(OfficeInterop.Outlook.OlDefaultFolders.olFolderInbox))
 
             My.Component.TestComplete.RestoreRegistryValues(oUserParameters)
 
@@ -525,10 +525,10 @@ Friend Class AU7x6109
     ''' Returns every open mail window that is a reply to sSubject, saving each one. The list is
     ''' empty when none match.
     ''' </summary>
-    Private Function getResponseMailFromInspector(ByVal sSubject As String) As List(Of Interop.Outlook.MailItem)
+    Private Function getResponseMailFromInspector(ByVal sSubject As String) As List(Of OfficeInterop.Outlook.MailItem)
         Dim oInspector As Object
-        Dim oMailItems As New List(Of Interop.Outlook.MailItem)
-        Dim oMAPIFolder As Interop.Outlook.MAPIFolder
+        Dim oMailItems As New List(Of OfficeInterop.Outlook.MailItem)
+        Dim oMAPIFolder As OfficeInterop.Outlook.MAPIFolder
         TraceHelp.debutTrace(Me.GetType().ToString, "getResponseMailFromInspector")
 
         Try
@@ -540,8 +540,8 @@ Friend Class AU7x6109
                 ' skipped. Each match is saved before it is kept, so To and CC are read from
                 ' the saved item.
                 If oInspector.Caption.ToLower.StartsWith(My.Component.Resources.AuResources.GetStringValue("var_responseCaption").ToLower + " " + sSubject.ToLower) Then
-                    If TypeOf (oInspector.CurrentItem) Is Interop.Outlook.MailItem Then
-                        DirectCast(oInspector.CurrentItem, Interop.Outlook.MailItem).Save()
+                    If TypeOf (oInspector.CurrentItem) Is OfficeInterop.Outlook.MailItem Then
+                        DirectCast(oInspector.CurrentItem, OfficeInterop.Outlook.MailItem).Save()
                         oMailItems.Add(oInspector.CurrentItem)
                     End If
                 End If
@@ -583,7 +583,7 @@ Friend Class AU7x6109
                     ' works in InitComplete before mailSubject is set. olDiscard closes the
                     ' window without a prompt and drops unsaved changes.
                     If oInspector.Caption.ToLower.StartsWith(Resources.GetStringValue("var_responseCaption").ToLower + " " + Resources.GetStringValue("mail-4_property_subject").ToLower) Then
-                        oInspector.Close(Interop.Outlook.OlInspectorClose.olDiscard)
+                        oInspector.Close(OfficeInterop.Outlook.OlInspectorClose.olDiscard)
                     End If
                 Next
 
@@ -605,7 +605,7 @@ Friend Class AU7x6109
     ''' <summary>
     ''' Tags a reply with the property "JALRALORMail109" and saves it so the tag is kept.
     ''' </summary>
-    Private Sub addDelProperty(ByVal mail As Interop.Outlook.MailItem)
+    Private Sub addDelProperty(ByVal mail As OfficeInterop.Outlook.MailItem)
         jalralorManager.addDeleteProperty(mail, "JALRALORMail109")
         mail.Save()
     End Sub

@@ -75,7 +75,7 @@ Friend Class AU7x6101
         Try
             Dim state As AssignedUnit.ReadyState = My.Component.PreInit.initAU(Me.Resources)
 
-            If Not state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return state
             End If
 
@@ -83,7 +83,7 @@ Friend Class AU7x6101
             'Vérifie si le produit cible est bien lancé
             '----------------------------------------------------------------------------------------------
             state = My.Component.PreInit.IsValidApplication()
-            If Not state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return state
             End If
 
@@ -91,7 +91,7 @@ Friend Class AU7x6101
             'Vérifie si une boite de dialogue s'affiche. Si oui, impossible de passer la main.
             '----------------------------------------------------------------------------------------------
             state = My.Component.PreInit.IsDialogBoxClosed()
-            If Not state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return state
             End If
 
@@ -104,11 +104,11 @@ Friend Class AU7x6101
             'Tâches communes PRE-initialisation
             '----------------------------------------------------------------------------------------------
             state = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Paths)
-            If Not state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return state
             End If
             state = My.Component.PreInit.isCorrectAccount()
-            If Not state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return state
             End If
 
@@ -125,7 +125,7 @@ Friend Class AU7x6101
             'Tâches Finales
             '----------------------------------------------------------------------------------------------
             state = My.Component.PreInit.FinalTasks()
-            If Not state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return state
             End If
@@ -158,7 +158,7 @@ Friend Class AU7x6101
         Try
             'Gestion des tâches communes
             Dim state As AssignedUnit.ReadyState = My.Component.Init.CommonTasks()
-            If Not state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return state
             End If
@@ -205,7 +205,7 @@ Friend Class AU7x6101
         Try
             'Gestion des tâches communes
             Dim state As AssignedUnit.ReadyState = My.Component.InitComplete.CommonTasks()
-            If Not state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return state
             End If
@@ -213,7 +213,7 @@ Friend Class AU7x6101
 
             ' Gestion des tâches finales
             state = My.Component.InitComplete.FinalTasks()
-            If Not state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return state
             End If
@@ -241,14 +241,14 @@ Friend Class AU7x6101
         Try
             'Gestion des tâches communes
             Dim state As AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks()
-            If Not state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return state
             End If
 
 
             ' Stops before Outlook is activated if no explorer window is available.
             state = My.Component.PreTest.hasExplorer()
-            If Not state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return state
             End If
 
@@ -257,7 +257,7 @@ Friend Class AU7x6101
 
             ' Gestion des tâches finales
             state = My.Component.PreTest.FinalTasks()
-            If Not state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
@@ -297,7 +297,7 @@ Friend Class AU7x6101
 
                 ' A wrong folder still returns Ready. The failure reaches the learner through
                 ' result.Score and result.Message, not through the state.
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             Else
                 result.Score = 100
                 result.Message = My.Component.Resources.AuResources.HtmlWellDone
@@ -318,7 +318,7 @@ Friend Class AU7x6101
 
         TraceHelp.FinTrace(Me.GetType.ToString, "Test")
 
-        Return New ReadyState(ReadyState.EnuReadyState.Ready)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
     End Function
 
 
@@ -333,11 +333,11 @@ Friend Class AU7x6101
         Try
             ' Gestion des tâches communes
             Dim state As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks()
-            If Not state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' A NotReady state skips every restore. Any other non-Ready state restores the
                 ' registry values but not the user parameters.
-                If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.NotReady Then
+                If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
 

@@ -69,27 +69,27 @@ Friend Class AU7x6104
             ' Each step returns its state unchanged on the first non-Ready result, so no later
             ' step runs.
             ValRetour = My.Component.PreInit.initAU(Resources)
-            If ValRetour.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return ValRetour
+            If ValRetour.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return ValRetour
 
             'Vérifie que l'application est Outlook 2013
             ValRetour = My.Component.PreInit.IsValidApplication
-            If ValRetour.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return ValRetour
+            If ValRetour.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return ValRetour
             'Vérifie qu'il n'y a pas de boite de dialog ouverte qui peut bloquer la suite du test
             ValRetour = My.Component.PreInit.IsDialogBoxClosed
-            If ValRetour.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return ValRetour
+            If ValRetour.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return ValRetour
             'met en place les parametres utilisateur
             My.Component.PreInit.SaveRegistryValues(userParams)
             ValRetour = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Paths)
-            If ValRetour.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return ValRetour
+            If ValRetour.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return ValRetour
             'test le nom du compte.
             ValRetour = My.Component.PreInit.isCorrectAccount
-            If ValRetour.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return ValRetour
+            If ValRetour.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return ValRetour
             ' Paired with RestoreParamUser in TestComplete.
             My.Component.PreInit.SaveParamUser(userParams)
             ' Init reads ActiveExplorer.CurrentFolder, so an explorer must be open here.
             commonTools.displayExplorer(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderInbox, Microsoft.Office.Interop.Outlook.OlWindowState.olMaximized)
             ValRetour = My.Component.PreInit.FinalTasks
-            If ValRetour.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ValRetour.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'fin de la trace de l'exécution de cette méthode
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return ValRetour
@@ -143,7 +143,7 @@ Friend Class AU7x6104
 
             Dim ValRetour As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = _
             My.Component.Init.CommonTasks()
-            If ValRetour.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ValRetour.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
 
                 'fin de la trace de l'exécution de cette méthode
@@ -211,7 +211,7 @@ Friend Class AU7x6104
 
             Dim ValRetour As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = _
             My.Component.InitComplete.CommonTasks()
-            If ValRetour.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ValRetour.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
 
                 'fin de la trace de l'exécution de cette méthode
@@ -241,7 +241,7 @@ Friend Class AU7x6104
             ' The handle is found by the inspector caption, so this must run after Display.
             My.Component.ApplicationManager.ActiveInspectorHandle = dialogBoxTools.findHwndWindow(mailInit.GetInspector.Caption, "rctrl_renwnd32")
             ValRetour = My.Component.InitComplete.FinalTasks()
-            If ValRetour.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ValRetour.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'fin de la trace de l'exécution de cette méthode
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return ValRetour
@@ -293,13 +293,13 @@ Friend Class AU7x6104
 
             Dim ValRetour As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = _
             My.Component.PreTest.CommonTasks()
-            If ValRetour.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ValRetour.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Return ValRetour
             End If
             'test qu'il y a un explorer d'ouvert
             ValRetour = My.Component.PreTest.hasExplorer()
-            If ValRetour.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ValRetour.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Return ValRetour
             End If
@@ -311,7 +311,7 @@ Friend Class AU7x6104
             ' Checked before mailToTest is used below, because it can be Nothing when the
             ' message is no longer open.
             ValRetour = My.Component.PreTest.isObjectOpened(mailToTest)
-            If ValRetour.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ValRetour.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Return ValRetour
             End If
@@ -319,7 +319,7 @@ Friend Class AU7x6104
             mailToTest.GetInspector.Activate()
             mailToTest.GetInspector.WindowState = Microsoft.Office.Interop.Outlook.OlWindowState.olMaximized
             ValRetour = My.Component.PreTest.FinalTasks()
-            If ValRetour.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ValRetour.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 'fin de la trace de l'exécution de cette méthode
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
@@ -381,14 +381,14 @@ Friend Class AU7x6104
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
                 ' A wrong answer still returns Ready. The outcome is carried only by
                 ' result.Score and result.Message.
-                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             ' The whole To line is compared without regard to case. Any extra recipient makes
             ' it differ and scores 0 with response B.
             If (mailToTest.To.ToLower <> My.Component.Resources.AuResources.GetStringValue("mail-A_to").ToLower) Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
-                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             'fait avec succes
             result.Score = 100
@@ -427,7 +427,7 @@ Friend Class AU7x6104
         TraceHelp.FinTrace(Me.GetType.ToString, "Test")
 
         ' Returns Ready directly instead of calling MyBase.Test.
-        Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
@@ -441,10 +441,10 @@ Friend Class AU7x6104
 
             Dim ValRetour As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = _
             My.Component.TestComplete.CommonTasks()
-            If ValRetour.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ValRetour.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On Stop, nothing is restored here. On any other non-Ready state, the
                 ' registry values saved in PreInit are restored before returning.
-                If ValRetour.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Stop Then
+                If ValRetour.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     My.Component.TestComplete.RestoreRegistryValues(userParams)
                 End If
                 Return ValRetour

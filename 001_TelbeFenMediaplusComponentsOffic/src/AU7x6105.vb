@@ -77,26 +77,26 @@ Partial Friend Class AU7x6105
 
             ' Obtention solution et AU
             IsReady = My.Component.PreInit.initAU(Resources)
-            If IsReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then Return IsReady
+            If IsReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return IsReady
 
             ' Verifie l'application de travail 
             IsReady = My.Component.PreInit.IsValidApplication()
-            If IsReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then Return IsReady
+            If IsReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return IsReady
 
             ' Verifie si le dialogBox est fermée
             IsReady = My.Component.PreInit.IsDialogBoxClosed()
-            If IsReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then Return IsReady
+            If IsReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return IsReady
 
             ' Sauvegarde registre
             My.Component.PreInit.SaveRegistryValues(currentUserParameters)
 
             ' Tache Commune
             IsReady = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Paths)
-            If IsReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then Return IsReady
+            If IsReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return IsReady
 
             ' vérification du compte de travail
             IsReady = My.Component.PreInit.isCorrectAccount()
-            If IsReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then Return IsReady
+            If IsReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return IsReady
 
             ' sauvegardes des paramétres des utilisateurs
             My.Component.PreInit.SaveParamUser(currentUserParameters)
@@ -106,7 +106,7 @@ Partial Friend Class AU7x6105
 
             ' Taches finales
             IsReady = My.Component.PreInit.FinalTasks()
-            If IsReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If IsReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return IsReady
             End If
@@ -137,7 +137,7 @@ Partial Friend Class AU7x6105
         Try
             ' Taches communes à toutes les AU's
             Dim isReady As AssignedUnit.ReadyState = My.Component.Init.CommonTasks()
-            If isReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If isReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return isReady
             End If
@@ -186,7 +186,7 @@ Partial Friend Class AU7x6105
         Try
             ' Taches communes à toutes les AU's
             Dim IsReady As AssignedUnit.ReadyState = My.Component.InitComplete.CommonTasks()
-            If IsReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If IsReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return IsReady
             End If
@@ -215,7 +215,7 @@ Partial Friend Class AU7x6105
 
             ' Taches finales
             IsReady = My.Component.InitComplete.FinalTasks()
-            If IsReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If IsReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return IsReady
             End If
@@ -249,11 +249,11 @@ Partial Friend Class AU7x6105
         Try
             ' Taches communes à toutes les AU's
             Dim IsReady As AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks()
-            If IsReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then Return IsReady
+            If IsReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return IsReady
 
             ' Vérification explorer 
             IsReady = My.Component.PreTest.hasExplorer()
-            If IsReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then Return IsReady
+            If IsReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return IsReady
 
             ' Outlook is activated before the open inspectors are searched for the tagged
             ' message.
@@ -262,10 +262,10 @@ Partial Friend Class AU7x6105
 
             ' controls
             IsReady = My.Component.PreTest.isObjectOpened(mail)
-            If IsReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then Return IsReady
+            If IsReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return IsReady
 
             IsReady = My.Component.PreTest.textCorrectInMail(mail)
-            If IsReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then Return IsReady
+            If IsReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return IsReady
             ' The message is brought back to the front, maximized, only after the typed text
             ' passed the check.
             mail.GetInspector.Activate()
@@ -273,7 +273,7 @@ Partial Friend Class AU7x6105
 
             ' Taches finales
             IsReady = My.Component.PreTest.FinalTasks()
-            If IsReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If IsReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return IsReady
             End If
@@ -310,10 +310,10 @@ Partial Friend Class AU7x6105
         Try
             ' Taches communes à toutes les AU's
             Dim IsReady As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks()
-            If IsReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If IsReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' When the common tasks are not ready, the registry is still restored unless
                 ' the run was aborted. User parameters are not restored on this path.
-                If IsReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsAborted Then
+                If IsReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     My.Component.TestComplete.RestoreRegistryValues(currentUserParameters)
                 End If
                 Return IsReady

@@ -48,10 +48,10 @@ Friend Class AU7x6106
         Try
             Dim output As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
             output = My.Component.PreInit.initAU(Resources)
-            If output.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success Then Return output
+            If output.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return output
 
             output = My.Component.PreInit.IsValidApplication()
-            If output.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success Then Return output
+            If output.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return output
             output = My.Component.PreInit.IsDialogBoxClosed
 
             If output.ReadyState <> 1 Then
@@ -62,7 +62,7 @@ Friend Class AU7x6106
             ' later failure path in TestComplete can then restore them from userParameters.
             My.Component.PreInit.SaveRegistryValues(userParameters)
             output = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Paths)
-            If output.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success Then Return output
+            If output.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return output
 
             'SPECIFIC - Check if the correct account has been created
             output = My.Component.PreInit.isCorrectAccount
@@ -76,7 +76,7 @@ Friend Class AU7x6106
 
             common.displayExplorer(OutlookInterop.OlDefaultFolders.olFolderInbox, OutlookInterop.OlWindowState.olMaximized)
             output = My.Component.PreInit.FinalTasks()
-            If output.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If output.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Trace.FinTrace(Me.GetType.ToString, "PreInit")
                 Return output
             End If
@@ -102,7 +102,7 @@ Friend Class AU7x6106
         Try
             Dim output As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
             output = My.Component.Init.CommonTasks
-            If output.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If output.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Trace.FinTrace(Me.GetType.ToString, "Init")
                 Return output
             End If
@@ -190,10 +190,10 @@ Friend Class AU7x6106
         Try
             Dim output As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
             output = My.Component.PreTest.CommonTasks
-            If output.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success Then Return output
+            If output.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return output
 
             output = My.Component.PreTest.hasExplorer
-            If output.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success Then Return output
+            If output.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return output
             'On récupère une ref explorer pour avoir une ref avec la windows
             My.Component.ApplicationManager.Activate(False)
 
@@ -201,12 +201,12 @@ Friend Class AU7x6106
 
             ' The test phases only proceed while the tagged draft is still open.
             output = My.Component.PreTest.isObjectOpened(mailItem)
-            If output.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success Then Return output
+            If output.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return output
 
             'Restoration taille de la fenètre
             mailItem.GetInspector.WindowState = OutlookInterop.OlWindowState.olMaximized
             output = My.Component.PreTest.FinalTasks()
-            If output.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If output.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Trace.FinTrace(Me.GetType.ToString, "PreTest")
                 Return output
             End If
@@ -245,7 +245,7 @@ Friend Class AU7x6106
             If dialogBoxHandles.Count = 0 Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
-                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success)
+                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             Else
                 ' List.Find returns IntPtr.Zero when no handle matches, which is what the
                 ' checks below test for.
@@ -259,7 +259,7 @@ Friend Class AU7x6106
                     dialogBox.setForeGroundHwnd(handleOfOther)
                     result.Score = 0
                     result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
-                    Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success)
+                    Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                 Else
                     dialogBox.setForeGroundHwnd(handleOfBravo)
                     result.Score = 100
@@ -277,7 +277,7 @@ Friend Class AU7x6106
             Throw exception
         End Try
         Trace.FinTrace(Me.GetType.ToString, "Test")
-        Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success)
+        Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
@@ -288,9 +288,9 @@ Friend Class AU7x6106
             Dim output As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
             output = My.Component.TestComplete.CommonTasks
 
-            If output.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If output.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Retablit la config, mais pas défaut car c'est elle qui le sauve avant l'exec du test
-                If output.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.InvalidConfig Then My.Component.TestComplete.RestoreRegistryValues(userParameters)
+                If output.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 Return output
             End If
 

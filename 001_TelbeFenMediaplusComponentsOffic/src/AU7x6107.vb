@@ -8,7 +8,7 @@ Imports TelbeFen.Mediaplus.Components.Office.V2013.Outlook.AssignedUnits.My.Comp
 ''' phase early with the rest of its steps skipped.
 ''' </summary>
 Friend Class AU7x6107
-    Inherits TelbeFen.Mediaplus.Components.Office.V2013.Outlook.AssignedUnitModel
+    Inherits AssignedUnitModel
 
 #Region "DeclarationVar"
 
@@ -76,35 +76,35 @@ Friend Class AU7x6107
             result = My.Component.PreInit.initAU(Me.Resources)
             ' The checks run in this order and each one stops PreInit on failure. Resources
             ' are loaded first because the later checks read them.
-            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Passed Then Return result
+            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return result
             'Vérifie la version d'Outlook
             result = My.Component.PreInit.IsValidApplication
-            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Passed Then Return result
+            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return result
             'Vérifie si la fenetre d'Outlook est en cours de rendu 
             result = My.Component.PreInit.IsDialogBoxClosed()
-            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Passed Then Return result
+            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return result
             'Vérification de la base de registre
             My.Component.PreInit.SaveRegistryValues(userParameters)
             'Vérifie la version de MediaPlus
             result = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Paths)
-            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Passed Then Return result
+            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return result
             'Vérification du compte activé
             result = My.Component.PreInit.isCorrectAccount()
-            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Passed Then Return result
+            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return result
             'Stoke les paramétres de l'utilisateur
             My.Component.PreInit.SaveParamUser(userParameters)
             common.displayExplorer(OutlookInterop.OlDefaultFolders.olFolderInbox, OutlookInterop.OlWindowState.olMaximized)
             'Sauvegarde les dernières configurations de la machine pour preinit (ex : clés de base de registre, chemin de sauvegardes )
             result = My.Component.PreInit.FinalTasks()
-            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Passed Then
+            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit") : Return result
             End If
-        Catch ex As Editions.Common.Exceptions.WindowsApplicationException
+        Catch ex As Common.Exceptions.WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
             Throw
 
         Catch ex As Exception
-            Dim newEx As New Editions.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " + Me.GetType.ToString(), ex)
+            Dim newEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " + Me.GetType.ToString(), ex)
             newEx.ErrorNumber = enuExceptionNumber.AU7x6107_PreInit_Error
             Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
@@ -129,7 +129,7 @@ Friend Class AU7x6107
         Try
             'Common Tasks (check MP Version + Common Init)
             Dim result As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.Init.CommonTasks
-            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Passed Then
+            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Init") : Return result
             End If
             'Copie des objets
@@ -151,11 +151,11 @@ Friend Class AU7x6107
             'Common Tasks 2nd partie
             My.Component.Init.FinalTasks()
 
-        Catch ex As Editions.Common.Exceptions.WindowsApplicationException
+        Catch ex As Common.Exceptions.WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
             Throw
         Catch ex As Exception
-            Dim newEx As New Editions.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " + Me.GetType.ToString(), ex)
+            Dim newEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " + Me.GetType.ToString(), ex)
             newEx.ErrorNumber = enuExceptionNumber.AU7x6107_Init_Error
             Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
@@ -180,7 +180,7 @@ Friend Class AU7x6107
         Try
             'Common Tasks 
             Dim result As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.InitComplete.CommonTasks
-            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Passed Then
+            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete") : Return result
             End If
             'Créer le mail
@@ -205,14 +205,14 @@ Friend Class AU7x6107
             ApplicationManager.ActiveInspectorHandle = dialogBox.findHwndWindow(msgMail.GetInspector.Caption, "rctrl_renwnd32")
             'Common Tasks 2nd partie
             result = My.Component.InitComplete.FinalTasks
-            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Passed Then
+            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete") : Return result
             End If
-        Catch ex As Editions.Common.Exceptions.WindowsApplicationException
+        Catch ex As Common.Exceptions.WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
             Throw
         Catch ex As Exception
-            Dim newEx As New Editions.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " + Me.GetType.ToString(), ex)
+            Dim newEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " + Me.GetType.ToString(), ex)
             newEx.ErrorNumber = enuExceptionNumber.AU7x6107_InitComplete_Error
             Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
@@ -235,11 +235,11 @@ Friend Class AU7x6107
         Try
             'Common Tasks 
             Dim result As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks
-            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Passed Then
+            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return result
             End If
             result = My.Component.PreTest.hasExplorer()
-            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Passed Then
+            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return result
             End If
 
@@ -250,7 +250,7 @@ Friend Class AU7x6107
             ' The inspector calls below need the tagged mail to be open. When it is not, this
             ' check returns before they run.
             result = My.Component.PreTest.isObjectOpened(msgMail)
-            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Passed Then
+            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return result
             End If
             ' Activation de l'inspecteur d'outlook
@@ -259,14 +259,14 @@ Friend Class AU7x6107
 
             'Common Tasks 2nd partie
             result = My.Component.PreTest.FinalTasks
-            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Passed Then
+            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest") : Return result
             End If
-        Catch ex As Editions.Common.Exceptions.WindowsApplicationException
+        Catch ex As Common.Exceptions.WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
             Throw
         Catch ex As Exception
-            Dim newEx As New Editions.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " + Me.GetType.ToString(), ex)
+            Dim newEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " + Me.GetType.ToString(), ex)
             newEx.ErrorNumber = enuExceptionNumber.AU7x6107_PreTest_Error
             Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
@@ -298,27 +298,27 @@ Friend Class AU7x6107
             If mon.Attachments.Count = 0 Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Passed)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             'Vérification du nombre total de pièces jointes
             If mon.Attachments.Count > 1 Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Passed)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             'Vérification du PJ Tag NIS dans le mail
             If mon.Attachments.Item(1).FileName.ToLower <> My.Component.Resources.AuResources.GetStringValue("File_DestinationName_1").ToLower Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Passed)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             result.Score = 100
             result.Message = My.Component.Resources.AuResources.HtmlWellDone
-        Catch ex As Editions.Common.Exceptions.WindowsApplicationException
+        Catch ex As Common.Exceptions.WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "Test")
             Throw
         Catch ex As Exception
-            Dim newEx As New Editions.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " + Me.GetType.ToString(), ex)
+            Dim newEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " + Me.GetType.ToString(), ex)
             newEx.ErrorNumber = enuExceptionNumber.AU7x6107_Test_Error
             Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType().ToString(), "Test")
@@ -327,7 +327,7 @@ Friend Class AU7x6107
             mon = Nothing
         End Try
         TraceHelp.FinTrace(Me.GetType().ToString(), "Test")
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Passed)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
 #End Region
@@ -342,8 +342,8 @@ Friend Class AU7x6107
             Dim result As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks
             ' A Failed state returns without restoring the registry. Any other state that is
             ' not Passed restores it before returning.
-            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Passed Then
-                If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Failed Then
+            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
                 Return result
@@ -371,12 +371,12 @@ Friend Class AU7x6107
             ' files. If either close does not pass, the registry restore and FinalTasks below
             ' are skipped.
             result = My.Component.TestComplete.CloseFile(My.Component.Resources.AuResources.GetStringValue("File_DestinationName_1"))
-            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Passed Then
+            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return result
             End If
 
             result = My.Component.TestComplete.CloseFile(My.Component.Resources.AuResources.GetStringValue("File_DestinationName_2"))
-            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Passed Then
+            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return result
             End If
 
@@ -384,11 +384,11 @@ Friend Class AU7x6107
             My.Component.TestComplete.RestoreRegistryValues(userParameters)
             'Common Tasks (Delete Files + Delete Reg Key)
             My.Component.TestComplete.FinalTasks(Paths)
-        Catch ex As Editions.Common.Exceptions.WindowsApplicationException
+        Catch ex As Common.Exceptions.WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
             Throw
         Catch ex As Exception
-            Dim newEx As New Editions.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " + Me.GetType.ToString(), ex)
+            Dim newEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " + Me.GetType.ToString(), ex)
             newEx.ErrorNumber = enuExceptionNumber.AU7x6107_TestComplete_Error
             Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")

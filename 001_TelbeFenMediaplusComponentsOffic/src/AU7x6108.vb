@@ -91,17 +91,17 @@ Friend Class AU7x6108
             Dim retVal As ReadyState = My.Component.PreInit.initAU(MyBase.Resources)
             ' Each check stops the phase at the first ReadyState that is not Completed and passes
             ' that state back to the caller unchanged.
-            If retVal.ReadyState <> ReadyState.EnuReadyState.Completed Then
+            If retVal.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return retVal
             End If
 
             retVal = My.Component.PreInit.IsValidApplication()
-            If retVal.ReadyState <> ReadyState.EnuReadyState.Completed Then
+            If retVal.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return retVal
             End If
 
             retVal = My.Component.PreInit.IsDialogBoxClosed()
-            If retVal.ReadyState <> ReadyState.EnuReadyState.Completed Then
+            If retVal.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return retVal
             End If
 
@@ -111,12 +111,12 @@ Friend Class AU7x6108
             My.Component.PreInit.SaveRegistryValues(userParameters)
 
             retVal = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Paths)
-            If retVal.ReadyState <> ReadyState.EnuReadyState.Completed Then
+            If retVal.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return retVal
             End If
 
             retVal = My.Component.PreInit.isCorrectAccount()
-            If retVal.ReadyState <> ReadyState.EnuReadyState.Completed Then
+            If retVal.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return retVal
             End If
 
@@ -125,10 +125,10 @@ Friend Class AU7x6108
 
             ' The inbox is shown maximized before FinalTasks, so later phases start from a visible
             ' explorer.
-            common.displayExplorer(outlook.OlDefaultFolders.olFolderInbox, outlook.OlWindowState.olMaximized)
+            common.displayExplorer(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderInbox, Microsoft.Office.Interop.Outlook.OlWindowState.olMaximized)
 
             retVal = My.Component.PreInit.FinalTasks()
-            If retVal.ReadyState <> ReadyState.EnuReadyState.Completed Then
+            If retVal.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return retVal
             End If
@@ -159,14 +159,14 @@ Friend Class AU7x6108
     Public Overrides Function Init() As ReadyState
 
         TraceHelp.DebutTrace(Me.GetType.ToString(), "Init")
-        Dim myJalralorExerciseDocumentFolder As outlook.MAPIFolder = Nothing
+        Dim myJalralorExerciseDocumentFolder As Microsoft.Office.Interop.Outlook.MAPIFolder = Nothing
         Dim files As TelbeFen.Mediaplus.Client.Plugin.Base.Component.FolderInfos
         Dim mapiFiles As TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileInfos
 
         Try
 
             Dim retVal As ReadyState = My.Component.Init.CommonTasks()
-            If retVal.ReadyState <> ReadyState.EnuReadyState.Completed Then
+            If retVal.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
                 Return retVal
             End If
@@ -187,7 +187,7 @@ Friend Class AU7x6108
 
             ' The exercise folder is created under the inbox. PreTest and TestComplete find it
             ' again through getJalralorExerciseFolder with the same default folder.
-            myJalralorExerciseDocumentFolder = jalralorManager.createJalralorExerciseFolder(outlook.OlDefaultFolders.olFolderInbox)
+            myJalralorExerciseDocumentFolder = jalralorManager.createJalralorExerciseFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderInbox)
             ' createJalralorItems receives Paths after the copy above, so the copied file is
             ' already in Workingfolder when the items are built.
             jalralorManager.createJalralorItems(myJalralorExerciseDocumentFolder, Paths)
@@ -227,7 +227,7 @@ Friend Class AU7x6108
         Try
 
             Dim retVal As ReadyState = My.Component.InitComplete.CommonTasks()
-            If retVal.ReadyState <> ReadyState.EnuReadyState.Completed Then
+            If retVal.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return retVal
             End If
@@ -241,7 +241,7 @@ Friend Class AU7x6108
             common.emptyTheFolder(Paths.Workingfolder)
 
             retVal = My.Component.InitComplete.FinalTasks()
-            If retVal.ReadyState <> ReadyState.EnuReadyState.Completed Then
+            If retVal.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return retVal
             End If
@@ -269,19 +269,19 @@ Friend Class AU7x6108
     ''' <remarks></remarks>
     Public Overrides Function PreTest() As ReadyState
 
-        Dim myJalralorExerciseDocumentFolder As outlook.MAPIFolder = Nothing
-        Dim mail As outlook.MailItem = Nothing
+        Dim myJalralorExerciseDocumentFolder As Microsoft.Office.Interop.Outlook.MAPIFolder = Nothing
+        Dim mail As Microsoft.Office.Interop.Outlook.MailItem = Nothing
 
         TraceHelp.DebutTrace(Me.GetType.ToString(), "PreTest")
         Try
 
             Dim retVal As ReadyState = My.Component.PreTest.CommonTasks()
-            If retVal.ReadyState <> ReadyState.EnuReadyState.Completed Then
+            If retVal.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return retVal
             End If
 
             retVal = My.Component.PreTest.hasExplorer()
-            If retVal.ReadyState <> ReadyState.EnuReadyState.Completed Then
+            If retVal.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return retVal
             End If
 
@@ -289,29 +289,29 @@ Friend Class AU7x6108
             My.Component.ApplicationManager.Activate(False)
 
             ' Recuperation du dossier de mail de JALRALOR
-            myJalralorExerciseDocumentFolder = jalralorManager.getJalralorExerciseFolder(outlook.OlDefaultFolders.olFolderInbox)
+            myJalralorExerciseDocumentFolder = jalralorManager.getJalralorExerciseFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderInbox)
 
             retVal = My.Component.PreTest.FolderExists(myJalralorExerciseDocumentFolder)
-            If retVal.ReadyState <> ReadyState.EnuReadyState.Completed Then
+            If retVal.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return retVal
             End If
 
             ' The item count is checked before the mail contents, so an altered folder stops the
             ' test in PreTest.
             retVal = My.Component.PreTest.isJalralorFolderNumberItemsCorrect(myJalralorExerciseDocumentFolder)
-            If retVal.ReadyState <> ReadyState.EnuReadyState.Completed Then
+            If retVal.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return retVal
             End If
 
             ' "mail-2" is the same item whose attachment name TestComplete reads through
             ' "mail-2_property_fileattachment". Both places must refer to the same mail.
             retVal = My.Component.PreTest.hasCorrectItemInFolder("mail-2", myJalralorExerciseDocumentFolder, True)
-            If retVal.ReadyState <> ReadyState.EnuReadyState.Completed Then
+            If retVal.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return retVal
             End If
 
             retVal = My.Component.PreTest.FinalTasks()
-            If retVal.ReadyState <> ReadyState.EnuReadyState.Completed Then
+            If retVal.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return retVal
             End If
@@ -352,7 +352,7 @@ Friend Class AU7x6108
             If isDocumentSaved() = False Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
-                Return New ReadyState(ReadyState.EnuReadyState.Completed)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             result.Score = 100
@@ -372,7 +372,7 @@ Friend Class AU7x6108
 
 
         TraceHelp.FinTrace(Me.GetType().ToString(), "Test")
-        Return New ReadyState(ReadyState.EnuReadyState.Completed)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -386,10 +386,10 @@ Friend Class AU7x6108
         Try
 
             Dim retVal As ReadyState = My.Component.TestComplete.CommonTasks()
-            If retVal.ReadyState <> ReadyState.EnuReadyState.Completed Then
+            If retVal.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' On any early exit other than Closing, the registry values saved in PreInit are
                 ' still restored. On Closing they are left as they are.
-                If retVal.ReadyState <> ReadyState.EnuReadyState.Closing Then
+                If retVal.ReadyState <> ReadyState.EnuReadyState.Ok Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
                 Return retVal
@@ -403,13 +403,13 @@ Friend Class AU7x6108
             ' extension, so "Report.docx" becomes "Report". Replace removes every ".docx" in the
             ' name, not only the final one.
             retVal = My.Component.TestComplete.CloseFile(My.Component.Resources.AuResources.GetStringValue(My.Component.Resources.AuResources.GetStringValue("mail-2_property_fileattachment")).Replace(".docx", ""))
-            If retVal.ReadyState <> ReadyState.EnuReadyState.Completed Then
+            If retVal.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return retVal
             End If
 
             ' The exercise folder is looked up again here, so this still works when the instance
             ' that ran PreTest did not keep it.
-            jalralorManager.deleteJalralorView(jalralorManager.getJalralorExerciseFolder(outlook.OlDefaultFolders.olFolderInbox))
+            jalralorManager.deleteJalralorView(jalralorManager.getJalralorExerciseFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderInbox))
 
             ' Remise à Zéro de toutes les modifications (paramètres + registres + ...) (2/3)
             My.Component.TestComplete.RestoreRegistryValues(userParameters)

@@ -3,7 +3,7 @@ Imports TelbeFen.Common.Exceptions
 Imports OutlookInterop = Microsoft.Office.Interop.Outlook
 Imports TelbeFen.Mediaplus.Client.Plugin.Interfaces.AssignedUnit.Result.TestResult
 Friend Class AU7x6110
-    Inherits TelbeFen.Mediaplus.Components.Office.V2013.Outlook.Component.AssignedUnitModel
+    Inherits AssignedUnitModel
 
 #Region "Variables Globales"
     Private userParameters As New Tools.UserParameters
@@ -67,19 +67,19 @@ Friend Class AU7x6110
             state = My.Component.PreInit.initAU(Resources)
             ' The first state that is not Ready ends PreInit and is returned to the caller
             ' unchanged. MyBase.PreInit runs only when every check passes.
-            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return state
             End If
 
             'Vérifier si l'application Outlook est valide
             state = My.Component.PreInit.IsValidApplication
-            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return state
             End If
 
             'Vérifier si toutes les boites de dialogues sont fermées
             state = My.Component.PreInit.IsDialogBoxClosed
-            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return state
             End If
 
@@ -88,13 +88,13 @@ Friend Class AU7x6110
 
             'Tâches standard
             state = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Paths)
-            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return state
             End If
 
             'Vérifier si l’application possède un compte valide
             state = My.Component.PreInit.isCorrectAccount
-            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return state
             End If
 
@@ -106,7 +106,7 @@ Friend Class AU7x6110
 
             'Tâches standard
             state = My.Component.PreInit.FinalTasks
-            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return state
             End If
@@ -139,7 +139,7 @@ Friend Class AU7x6110
             'Tout ce qui doit se faire à l’initialisation des activité|pages pour toutes les AU qui comportent du code
             Dim state As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
             state = My.Component.Init.CommonTasks()
-            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return state
             End If
@@ -197,7 +197,7 @@ Friend Class AU7x6110
             'tâches standard
             Dim state As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
             state = My.Component.InitComplete.CommonTasks
-            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return state
             End If
@@ -229,7 +229,7 @@ Friend Class AU7x6110
 
             'tâches standard
             state = My.Component.InitComplete.FinalTasks
-            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return state
             End If
@@ -262,11 +262,11 @@ Friend Class AU7x6110
             'tâches standard 
             Dim state As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
             state = My.Component.PreTest.CommonTasks()
-            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return state
+            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return state
 
             'vérifier si l'application est ouverte
             state = My.Component.PreTest.hasExplorer()
-            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return state
+            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return state
             'focus app
             My.Component.ApplicationManager.Activate(False)
 
@@ -275,19 +275,19 @@ Friend Class AU7x6110
             state = My.Component.PreTest.FolderExists(oFolder)
             ' FolderExists receives whatever getJalralorExerciseFolder returned, possibly
             ' Nothing. The item count and "mail-1" checks that follow assume that folder.
-            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return state
+            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return state
 
             'vérifier si nombre item ok
             state = My.Component.PreTest.isJalralorFolderNumberItemsCorrect(oFolder)
-            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return state
+            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return state
 
             'Vérifier si l'item contenant le forward existe
             state = My.Component.PreTest.hasCorrectItemInFolder("mail-1", oFolder, True)
-            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return state
+            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return state
 
             'tâches standard
             state = My.Component.PreTest.FinalTasks
-            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
@@ -330,7 +330,7 @@ Friend Class AU7x6110
             If mail Is Nothing Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
-                Return New ReadyState(EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(EnuReadyState.Ok)
             End If
 
 
@@ -345,7 +345,7 @@ Friend Class AU7x6110
                 If attachment.Type = OutlookInterop.OlAttachmentType.olEmbeddeditem And attachment.FileName.ToLower = My.Component.Resources.AuResources.GetStringValue(My.Component.Resources.AuResources.GetStringValue("item-1") & "_property_subject").ToLower & ".msg" Then
                     result.Score = 0
                     result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
-                    Return New ReadyState(EnuReadyState.Ready)
+                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(EnuReadyState.Ok)
                 End If
             Next
 
@@ -371,7 +371,7 @@ Friend Class AU7x6110
         End Try
 
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test")
-        Return New ReadyState(EnuReadyState.Ready)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(EnuReadyState.Ok)
 
     End Function
 
@@ -385,12 +385,12 @@ Friend Class AU7x6110
             state = My.Component.TestComplete.CommonTasks()
             'restaurer les clés de regitres modifiées
 
-            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' When CommonTasks is not Ready, registry values are restored unless the state
                 ' is PreTestFailed. In both cases the method returns at once, so user
                 ' parameters are not restored and forward windows and the exercise view are
                 ' left in place.
-                If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.PreTestFailed Then
+                If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
                 'quitter à la moindre erreur 

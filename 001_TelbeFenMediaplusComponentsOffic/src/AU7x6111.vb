@@ -1,4 +1,4 @@
-Imports Microsoft.Office.Interop
+Imports Microsoft.Office
 Imports TelbeFen.Mediaplus.Client.Plugin.Base
 Imports TelbeFen.Common
 Imports TelbeFen.Common.Exceptions
@@ -81,17 +81,17 @@ Friend Class AU7x6111
 
             ' Check Resources
             Dim ret As AssignedUnit.ReadyState = My.Component.PreInit.initAU(Me.Resources)
-            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Complete Then
+            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return ret
             End If
 
             ret = My.Component.PreInit.IsValidApplication()
-            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Complete Then
+            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return ret
             End If
 
             ret = My.Component.PreInit.IsDialogBoxClosed()
-            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Complete Then
+            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return ret
             End If
 
@@ -100,18 +100,18 @@ Friend Class AU7x6111
 
             'verify if printer exist
             ret = My.Component.ApplicationManager.IsPrinterExist()
-            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Complete Then
+            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return ret
             End If
 
             ret = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Me.Paths)
-            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Complete Then
+            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return ret
             End If
 
             'verify if Account exist
             ret = My.Component.PreInit.isCorrectAccount()
-            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Complete Then
+            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return ret
             End If
 
@@ -123,7 +123,7 @@ Friend Class AU7x6111
             common.displayExplorer(Interop.Outlook.OlDefaultFolders.olFolderInbox, Microsoft.Office.Interop.Outlook.OlWindowState.olMaximized)
 
             ret = My.Component.PreInit.FinalTasks()
-            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Complete Then
+            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return ret
             End If
@@ -160,7 +160,7 @@ Friend Class AU7x6111
         Try
 
             Dim ret As AssignedUnit.ReadyState = My.Component.Init.CommonTasks()
-            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Complete Then
+            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return ret
             End If
@@ -224,7 +224,7 @@ Friend Class AU7x6111
         Try
 
             Dim ret As AssignedUnit.ReadyState = My.Component.InitComplete.CommonTasks()
-            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Complete Then
+            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return ret
             End If
@@ -236,7 +236,7 @@ Friend Class AU7x6111
             common.emptyTheFolder(Paths.Workingfolder)
 
             ret = My.Component.InitComplete.FinalTasks()
-            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Complete Then
+            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return ret
             End If
@@ -272,20 +272,20 @@ Friend Class AU7x6111
 
             ' The printer is checked again because it may have been removed since PreInit.
             Dim ret As AssignedUnit.ReadyState = My.Component.ApplicationManager.IsPrinterExist()
-            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Complete Then
+            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return ret
             End If
 
 
             ' verification common taches
             ret = My.Component.PreTest.CommonTasks()
-            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Complete Then
+            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return ret
             End If
 
 
             ret = My.Component.PreTest.hasExplorer()  ' verification si il y à un explorer dans la vue
-            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Complete Then
+            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return ret
             End If
 
@@ -294,7 +294,7 @@ Friend Class AU7x6111
 
             ' verification si la selection est correcte
             ret = My.Component.PreTest.hasCorrectExplorer(CType(My.Component.ApplicationManager.Application, Interop.Outlook._Application).ActiveExplorer(), Interop.Outlook.OlItemType.olMailItem)
-            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Complete Then
+            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return ret
             End If
 
@@ -303,31 +303,31 @@ Friend Class AU7x6111
 
             ' verification si il exist le dossier jalralor exercise
             ret = My.Component.PreTest.FolderExists(_folder)
-            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Complete Then
+            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return ret
             End If
 
             ' verification si le dossier Jalralor exercise est actif 
             ret = My.Component.PreTest.isFolderActive(_folder)
-            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Complete Then
+            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return ret
             End If
 
             ' verification si le dossier Jalralor exercise contient le bon nombre d'items
             ret = My.Component.PreTest.isJalralorFolderNumberItemsCorrect(_folder)
-            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Complete Then
+            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return ret
             End If
 
             ' verification si l'item est dans le dosssier Jalralor exercise
             ret = My.Component.PreTest.hasCorrectItemInFolder("mail-2", _folder, True)
-            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Complete Then
+            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return ret
             End If
 
 
             ret = My.Component.PreTest.FinalTasks()
-            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Complete Then
+            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ret
             End If
@@ -370,7 +370,7 @@ Friend Class AU7x6111
                 ' only exceptions mark the test itself as failed.
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_E")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Complete)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             hwndWnd = dialogBox.getHwndWindow(My.Component.Resources.AuResources.GetStringValue("var_dialogboxnames"), True, 0, False)
@@ -379,21 +379,21 @@ Friend Class AU7x6111
             If hwndWnd.ToInt32 = 0 Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Complete)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' vérification du PrintStyle
             If Not dialogBox.isMemoPrintStyle(hwndWnd, My.Component.Resources.AuResources.GetStringValue("var_printStyle")) Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_D")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Complete)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' vérification des options
             If Not dialogBox.isCheckedOption(hwndWnd, My.Component.Resources.AuResources.GetStringValue("var_attachmentCheckBox")) Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Complete)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' The excercise has well been done
@@ -416,7 +416,7 @@ Friend Class AU7x6111
         End Try
 
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Complete)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -430,7 +430,7 @@ Friend Class AU7x6111
             Dim ret As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks()
             ' On success the settings are restored in this order: user settings, then the
             ' exercise view, then the registry, then the final tasks.
-            If ret.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Complete Then
+            If ret.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 My.Component.TestComplete.RestoreParamUser(userParameters)
                 jalralorManager.deleteJalralorView(jalralorManager.getJalralorExerciseFolder(Interop.Outlook.OlDefaultFolders.olFolderInbox))
@@ -438,11 +438,11 @@ Friend Class AU7x6111
 
                 My.Component.TestComplete.FinalTasks(Paths)
 
-            ElseIf ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Complete Then
+            ElseIf ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' The registry is still restored when the common tasks return a state other
                 ' than Complete or Error. On Error nothing is restored.
-                If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Error Then
+                If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
 

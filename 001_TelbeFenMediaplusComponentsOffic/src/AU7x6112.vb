@@ -27,7 +27,7 @@ Friend Class AU7x6112
     'Variables globales
     Private userParameters As New UserParameters
     Private jalralorManager As New JalralorFolderManager
-    Private common As New Common
+    Private common As New Tools.Common
     Private dialogBox As New DialogBox
 
     ''' <summary>
@@ -64,33 +64,33 @@ Friend Class AU7x6112
             result = proj.PreInit.initAU(Me.Resources)
             ' Each step returns its own non-Ready state as soon as it fails, and the steps
             ' after it do not run.
-            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return result
+            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return result
 
             result = proj.PreInit.IsValidApplication()
-            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return result
+            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return result
 
             result = proj.PreInit.IsDialogBoxClosed()
-            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return result
+            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return result
 
             ' The registry values are saved before CommonTasks and the account check run.
             ' RestoreRegistryValues in TestComplete relies on this copy.
             proj.PreInit.SaveRegistryValues(userParameters)
 
             result = proj.PreInit.CommonTasks(proj.Resources.AuResources.ApplicationProcessName, Paths)
-            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return result
+            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return result
 
             result = proj.PreInit.isCorrectAccount
-            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return result
+            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return result
 
             ' The user parameters are saved only after every earlier check has returned Ready.
             proj.PreInit.SaveParamUser(userParameters)
 
             ' The Inbox is shown maximized before FinalTasks, so the application is in a known
             ' state before Init starts.
-            common.displayExplorer(Outlook.OlDefaultFolders.olFolderInbox, Outlook.OlWindowState.olMaximized)
+            common.displayExplorer(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderInbox, Microsoft.Office.Interop.Outlook.OlWindowState.olMaximized)
 
             result = proj.PreInit.FinalTasks()
-            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return result
             End If
@@ -114,7 +114,7 @@ Friend Class AU7x6112
 
     End Function
     Public Overrides Function Init() As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
-        Dim Folder As Outlook.MAPIFolder = Nothing
+        Dim Folder As Microsoft.Office.Interop.Outlook.MAPIFolder = Nothing
 
         TraceHelp.DebutTrace(Me.GetType.ToString, "Init")
 
@@ -127,7 +127,7 @@ Friend Class AU7x6112
             Dim result As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
 
             result = proj.Init.CommonTasks
-            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return result
             End If
@@ -146,10 +146,10 @@ Friend Class AU7x6112
             Client.Plugin.Base.Component.FileSystem.FileCopy(folderInfos, False)
 
             'On cree le dossier de l'exercice
-            jalralorManager.createJalralorExerciseFolder(Outlook.OlDefaultFolders.olFolderInbox)
+            jalralorManager.createJalralorExerciseFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderInbox)
 
             'On recupere le dossier exercice
-            Folder = jalralorManager.getJalralorExerciseFolder(Outlook.OlDefaultFolders.olFolderInbox)
+            Folder = jalralorManager.getJalralorExerciseFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderInbox)
 
             'On copie les elements necessaires a l'exercice
             jalralorManager.createJalralorItems(Folder, Paths)
@@ -183,7 +183,7 @@ Friend Class AU7x6112
         Return MyBase.Init
     End Function
     Public Overrides Function InitComplete() As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
-        Dim Folder As Outlook.MAPIFolder = Nothing
+        Dim Folder As Microsoft.Office.Interop.Outlook.MAPIFolder = Nothing
 
         TraceHelp.DebutTrace(Me.GetType.ToString, "InitComplete")
 
@@ -191,7 +191,7 @@ Friend Class AU7x6112
             Dim result As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
 
             result = proj.InitComplete.CommonTasks
-            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return result
             End If
@@ -199,27 +199,27 @@ Friend Class AU7x6112
             'Ajouts des actions de bonnes finitions
 
             'Suppression des objets de test existants dans les elements supprimes
-            Folder = CType(proj.ApplicationManager.Application.GetNamespace("MAPI"), Outlook._NameSpace).GetDefaultFolder(Outlook.OlDefaultFolders.olFolderDeletedItems)
+            Folder = CType(proj.ApplicationManager.Application.GetNamespace("MAPI"), Microsoft.Office.Interop.Outlook._NameSpace).GetDefaultFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderDeletedItems)
             ' Clears any matching message left in Deleted Items by an earlier run, so the
             ' check in Test cannot pass on an old copy. This filter must stay identical to the
             ' ones in Test and TestComplete.
-            Dim listItems As Outlook.Items = CType(Folder.Items, Outlook._Items).Restrict("[Subject]='" & proj.Resources.AuResources.GetStringValue("mail-3_property_subject") & "' AND [SenderName]='Marc VERDIER'")
+            Dim listItems As Microsoft.Office.Interop.Outlook.Items = CType(Folder.Items, Microsoft.Office.Interop.Outlook._Items).Restrict("[Subject]='" & proj.Resources.AuResources.GetStringValue("mail-3_property_subject") & "' AND [SenderName]='Marc VERDIER'")
             ' Walk the filtered collection from the last index down to 1, because each Delete
             ' shifts later items down. Counting upwards would skip every other match. Outlook
             ' Items collections are 1-based.
-            For Cnt As Integer = CType(listItems, Outlook._Items).Count To 1 Step -1
-                deleteObject(CType(listItems, Outlook._Items)(Cnt))
+            For Cnt As Integer = CType(listItems, Microsoft.Office.Interop.Outlook._Items).Count To 1 Step -1
+                deleteObject(CType(listItems, Microsoft.Office.Interop.Outlook._Items)(Cnt))
             Next
 
             'On reinitialise les vues
-            jalralorManager.applyFolderView("JALRALOR", CType(proj.ApplicationManager.Application.ActiveExplorer, Outlook._Explorer).CurrentFolder, JalralorFolderManager.viewType.messageView, JalralorFolderManager.sort.byReceivedDate, True)
+            jalralorManager.applyFolderView("JALRALOR", CType(proj.ApplicationManager.Application.ActiveExplorer, Microsoft.Office.Interop.Outlook._Explorer).CurrentFolder, JalralorFolderManager.viewType.messageView, JalralorFolderManager.sort.byReceivedDate, True)
 
             ' The working copies are removed once the exercise items have been created in the
             ' folder.
             common.emptyTheFolder(Paths.Workingfolder)
 
             result = proj.InitComplete.FinalTasks()
-            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return result
             End If
@@ -243,7 +243,7 @@ Friend Class AU7x6112
 
     End Function
     Public Overrides Function PreTest() As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
-        Dim Folder As Outlook.MAPIFolder = Nothing, mail As Outlook.MailItem = Nothing
+        Dim Folder As Microsoft.Office.Interop.Outlook.MAPIFolder = Nothing, mail As Microsoft.Office.Interop.Outlook.MailItem = Nothing
 
         TraceHelp.DebutTrace(Me.GetType.ToString, "PreTest")
 
@@ -251,24 +251,24 @@ Friend Class AU7x6112
             Dim result As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
 
             result = proj.PreTest.CommonTasks
-            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return result
+            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return result
 
             result = proj.PreTest.hasExplorer()
-            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return result
+            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return result
 
             ' The application is brought forward before the exercise folder is looked up and
             ' checked.
             proj.ApplicationManager.Activate(False)
 
-            Folder = jalralorManager.getJalralorExerciseFolder(Outlook.OlDefaultFolders.olFolderInbox)
+            Folder = jalralorManager.getJalralorExerciseFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderInbox)
 
             ' If the exercise folder is missing, PreTest stops here and Test is not reached.
             result = proj.PreTest.FolderExists(Folder)
-            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return result
+            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return result
 
             result = proj.PreTest.FinalTasks()
 
-            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
@@ -290,8 +290,8 @@ Friend Class AU7x6112
         Return MyBase.PreTest
     End Function
     Public Overrides Function Test(ByRef result As Client.Plugin.Interfaces.AssignedUnit.Result) As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
-        Dim Folder As Outlook.MAPIFolder = Nothing, itemTagged As Object = Nothing, DeletedItemsFolder As Outlook.MAPIFolder = Nothing
-        Dim listItems As Outlook.Items
+        Dim Folder As Microsoft.Office.Interop.Outlook.MAPIFolder = Nothing, itemTagged As Object = Nothing, DeletedItemsFolder As Microsoft.Office.Interop.Outlook.MAPIFolder = Nothing
+        Dim listItems As Microsoft.Office.Interop.Outlook.Items
 
         TraceHelp.DebutTrace(Me.GetType.ToString, "Test")
 
@@ -300,7 +300,7 @@ Friend Class AU7x6112
         result = New TelbeFen.Mediaplus.Client.Plugin.Interfaces.AssignedUnit.Result
 
         Try
-            Folder = jalralorManager.getJalralorExerciseFolder(Outlook.OlDefaultFolders.olFolderInbox)
+            Folder = jalralorManager.getJalralorExerciseFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderInbox)
 
             'on verifie que l'item n'est pas present dans le dossier
             itemTagged = jalralorManager.getObjectTaggedFromFolder("mail-3", Folder)
@@ -312,7 +312,7 @@ Friend Class AU7x6112
                 ' is Ready, so no exception is raised.
                 result.Score = 0
                 result.Message = proj.Resources.AuResources.GetStringValue("Html_Response_A")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'on verifie que les autres items sont toujours presents dans le dossier
@@ -323,29 +323,29 @@ Friend Class AU7x6112
                 If Not (i = 3) AndAlso jalralorManager.getObjectTaggedFromFolder("mail-" & i.ToString, Folder) Is Nothing Then
                     result.Score = 0
                     result.Message = proj.Resources.AuResources.GetStringValue("Html_Response_D")
-                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
             Next
 
             'Test 2 : on verifie si le mail est present dans les elements supprimes
-            DeletedItemsFolder = CType(proj.ApplicationManager.Application.GetNamespace("MAPI"), Outlook._NameSpace).GetDefaultFolder(Outlook.OlDefaultFolders.olFolderDeletedItems)
+            DeletedItemsFolder = CType(proj.ApplicationManager.Application.GetNamespace("MAPI"), Microsoft.Office.Interop.Outlook._NameSpace).GetDefaultFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderDeletedItems)
             ' Same subject-and-sender filter that InitComplete and TestComplete use for
             ' cleanup. If one of them changes, the others must change with it.
-            listItems = CType(DeletedItemsFolder.Items, Outlook._Items).Restrict("[Subject]='" & proj.Resources.AuResources.GetStringValue("mail-3_property_subject") & "' AND [SenderName]='Marc VERDIER'")
+            listItems = CType(DeletedItemsFolder.Items, Microsoft.Office.Interop.Outlook._Items).Restrict("[Subject]='" & proj.Resources.AuResources.GetStringValue("mail-3_property_subject") & "' AND [SenderName]='Marc VERDIER'")
 
             ' A count of zero means no item in Deleted Items has both that subject and that
             ' sender.
-            If CType(listItems, Outlook._Items).Count = 0 Then
+            If CType(listItems, Microsoft.Office.Interop.Outlook._Items).Count = 0 Then
                 result.Score = 0
                 result.Message = proj.Resources.AuResources.GetStringValue("Html_Response_C")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'Test : on verifie si on navigue bien dans le dossier des elements supprimes
-            If CType(proj.ApplicationManager.Application.ActiveExplorer, Outlook._Explorer).CurrentFolder.FolderPath.ToLower <> DeletedItemsFolder.FolderPath.ToLower Then
+            If CType(proj.ApplicationManager.Application.ActiveExplorer, Microsoft.Office.Interop.Outlook._Explorer).CurrentFolder.FolderPath.ToLower <> DeletedItemsFolder.FolderPath.ToLower Then
                 result.Score = 0
                 result.Message = proj.Resources.AuResources.GetStringValue("Html_Response_B")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' A score of 100 is reached only when all four checks above have passed.
@@ -366,21 +366,21 @@ Friend Class AU7x6112
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "Test")
 
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
     Public Overrides Function TestComplete() As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
-        Dim mail As Outlook.MailItem = Nothing, DeletedItemsFolder As Outlook.MAPIFolder = Nothing
+        Dim mail As Microsoft.Office.Interop.Outlook.MailItem = Nothing, DeletedItemsFolder As Microsoft.Office.Interop.Outlook.MAPIFolder = Nothing
 
         TraceHelp.DebutTrace(Me.GetType.ToString, "TestComplete")
         Try
             Dim result As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
 
             result = proj.TestComplete.CommonTasks
-            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' When CommonTasks returns Cancelled, the registry values are left as they
                 ' are. Any other non-Ready state restores them before returning.
                 ' RestoreParamUser is skipped in both cases.
-                If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Cancelled Then
+                If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     proj.TestComplete.RestoreRegistryValues(userParameters)
                 End If
 
@@ -390,16 +390,16 @@ Friend Class AU7x6112
             proj.TestComplete.RestoreParamUser(userParameters)
 
             'suppression des objets de test  - Bonne finition 
-            DeletedItemsFolder = CType(proj.ApplicationManager.Application.GetNamespace("MAPI"), Outlook._NameSpace).GetDefaultFolder(Outlook.OlDefaultFolders.olFolderDeletedItems)
-            Dim listItems As Outlook.Items = CType(DeletedItemsFolder.Items, Outlook._Items).Restrict("[Subject]='" & proj.Resources.AuResources.GetStringValue("mail-3_property_subject") & "' AND [SenderName]='Marc VERDIER'")
+            DeletedItemsFolder = CType(proj.ApplicationManager.Application.GetNamespace("MAPI"), Microsoft.Office.Interop.Outlook._NameSpace).GetDefaultFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderDeletedItems)
+            Dim listItems As Microsoft.Office.Interop.Outlook.Items = CType(DeletedItemsFolder.Items, Microsoft.Office.Interop.Outlook._Items).Restrict("[Subject]='" & proj.Resources.AuResources.GetStringValue("mail-3_property_subject") & "' AND [SenderName]='Marc VERDIER'")
             ' Counting down for the same reason as in InitComplete: deleting an item renumbers
             ' the ones after it.
-            For i As Integer = CType(listItems, Outlook._Items).Count To 1 Step -1
-                deleteObject(CType(listItems, Outlook._Items)(i))
+            For i As Integer = CType(listItems, Microsoft.Office.Interop.Outlook._Items).Count To 1 Step -1
+                deleteObject(CType(listItems, Microsoft.Office.Interop.Outlook._Items)(i))
             Next
 
             'On reinitialise les vues
-            jalralorManager.deleteJalralorView(jalralorManager.getJalralorExerciseFolder(Outlook.OlDefaultFolders.olFolderInbox))
+            jalralorManager.deleteJalralorView(jalralorManager.getJalralorExerciseFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderInbox))
 
             ' The registry values are restored only after the test items and the exercise view
             ' have been removed.

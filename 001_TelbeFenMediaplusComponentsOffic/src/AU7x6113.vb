@@ -73,25 +73,25 @@ Friend Class AU7x6113
         Try
             Dim myReadyState As ReadyState
             myReadyState = My.Component.PreInit.initAU(Me.Resources)
-            If myReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then Return myReadyState
+            If myReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then Return myReadyState
             myReadyState = My.Component.PreInit.IsValidApplication()
-            If myReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then Return myReadyState
+            If myReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then Return myReadyState
             myReadyState = My.Component.PreInit.IsDialogBoxClosed()
-            If myReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then Return myReadyState
+            If myReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then Return myReadyState
             ' Registry values are saved before CommonTasks and the account check, so TestComplete
             ' can restore them even when later PreInit steps stop early.
             My.Component.PreInit.SaveRegistryValues(savedUserParameters)
             myReadyState = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Me.Paths)
-            If myReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then Return myReadyState
+            If myReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then Return myReadyState
             myReadyState = My.Component.PreInit.isCorrectAccount()
-            If myReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then Return myReadyState
+            If myReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then Return myReadyState
             ' User parameters are saved only after the account check passes.
             My.Component.PreInit.SaveParamUser(savedUserParameters)
             ' Shows the default calendar maximized before FinalTasks, so later phases start from
             ' the calendar folder.
             commonTools.displayExplorer(OlDefaultFolders.olFolderCalendar, OlWindowState.olMaximized)
             myReadyState = My.Component.PreInit.FinalTasks()
-            If myReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return myReadyState
             End If
@@ -116,7 +116,7 @@ Friend Class AU7x6113
         Try
             Dim myReadyState As ReadyState
             myReadyState = My.Component.Init.CommonTasks
-            If myReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "Init")
                 Return myReadyState
             End If
@@ -151,7 +151,7 @@ Friend Class AU7x6113
         Try
             Dim myReadyState As ReadyState
             myReadyState = My.Component.InitComplete.CommonTasks
-            If myReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "InitComplete")
                 Return myReadyState
             End If
@@ -168,7 +168,7 @@ Friend Class AU7x6113
             initViewName = My.Component.ApplicationManager.Application.ActiveExplorer.CurrentFolder.CurrentView.Name
 
             myReadyState = My.Component.InitComplete.FinalTasks
-            If myReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "InitComplete")
                 Return myReadyState
             End If
@@ -192,15 +192,15 @@ Friend Class AU7x6113
         Try
             Dim myReadyState As ReadyState
             myReadyState = My.Component.PreTest.CommonTasks
-            If myReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then Return myReadyState
+            If myReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then Return myReadyState
 
             myReadyState = My.Component.PreTest.hasExplorer()
-            If myReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then Return myReadyState
+            If myReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then Return myReadyState
 
             My.Component.ApplicationManager.Activate(False)
 
             myReadyState = My.Component.PreTest.FinalTasks
-            If myReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return myReadyState
             End If
@@ -223,10 +223,10 @@ Friend Class AU7x6113
         Tools.TraceHelp.DebutTrace(Me.GetType.ToString(), "TestComplete")
         Try
             Dim myReadyState As ReadyState = My.Component.TestComplete.CommonTasks
-            If myReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' On a non-Ready result, registry values are still restored unless the state is
                 ' Failed. User parameters and the JALRALOR view are left as they are on this path.
-                If myReadyState.ReadyState <> ReadyState.EnuReadyState.Failed Then
+                If myReadyState.ReadyState <> ReadyState.EnuReadyState.Ko Then
                     My.Component.TestComplete.RestoreRegistryValues(savedUserParameters)
                 End If
                 Return myReadyState

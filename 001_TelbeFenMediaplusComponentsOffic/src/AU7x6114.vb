@@ -2,7 +2,7 @@ Imports Microsoft.Win32
 Imports Microsoft.Office.Interop.Outlook
 Imports TelbeFen.Common.Exceptions
 Imports TelbeFen.Mediaplus.Components.Office.V2013.Outlook.AssignedUnits.Tools
-Imports Interop = TelbeFen.Mediaplus.Client.Plugin.Base
+Imports PluginBase = TelbeFen.Mediaplus.Client.Plugin.Base
 
 ''' <summary>
 ''' Classe de l'unité affectée 7x6114 - Office - Identifier la boîte obtenue après l'envoi d'une tâche 
@@ -69,7 +69,7 @@ Friend Class AU7x6114
     ''' Pre - initialiser l'unité affectée
     ''' </summary>
     ''' <returns>Interop.AssignedUnit</returns>
-    Public Overrides Function PreInit() As Interop.AssignedUnit.ReadyState
+    Public Overrides Function PreInit() As PluginBase.AssignedUnit.ReadyState
 
         ' Order matters: the reminder state is read during PreInit, before InitComplete writes
         ' False. If the read came after that write, False would be saved and TestComplete
@@ -80,20 +80,20 @@ Friend Class AU7x6114
         Try
 
             ' initialisation apres le preInit
-            Dim state As Interop.AssignedUnit.ReadyState = My.Component.PreInit.initAU(Resources)
-            If state.ReadyState <> Interop.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            Dim state As PluginBase.AssignedUnit.ReadyState = My.Component.PreInit.initAU(Resources)
+            If state.ReadyState <> PluginBase.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return state
             End If
 
             state = My.Component.PreInit.IsValidApplication()
-            If state.ReadyState <> Interop.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> PluginBase.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return state
             End If
 
             ' These checks run before SaveRegistryValues. If one of them fails, nothing has
             ' been saved yet, and nothing has been changed.
             state = My.Component.PreInit.IsDialogBoxClosed()
-            If state.ReadyState <> Interop.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> PluginBase.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return state
             End If
 
@@ -102,7 +102,7 @@ Friend Class AU7x6114
 
             'FInalisation CommonTasks
             state = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Me.Paths)
-            If state.ReadyState <> Interop.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> PluginBase.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return state
             End If
 
@@ -110,7 +110,7 @@ Friend Class AU7x6114
             state = My.Component.PreInit.isCorrectAccount()
             ' Placed after CommonTasks and before SaveParamUser. A non-Ready state here stops
             ' PreInit before any user parameters are captured.
-            If state.ReadyState <> Interop.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> PluginBase.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return state
             End If
 
@@ -127,7 +127,7 @@ Friend Class AU7x6114
 
             'FInalisation PreInit
             state = My.Component.PreInit.FinalTasks()
-            If state.ReadyState <> Interop.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> PluginBase.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return state
             End If
@@ -155,23 +155,23 @@ Friend Class AU7x6114
     ''' Initialiser l'unité affectée
     ''' </summary>
     ''' <returns>Interop.AssignedUnit</returns>
-    Public Overrides Function Init() As Interop.AssignedUnit.ReadyState
+    Public Overrides Function Init() As PluginBase.AssignedUnit.ReadyState
         Dim jalralorFolder As MAPIFolder = Nothing
-        Dim folderSource As Interop.Component.FileInfos
-        Dim folderInfoSource As Interop.Component.FolderInfos
-        Dim folderInfoDestination As Interop.Component.FolderInfos
+        Dim folderSource As PluginBase.Component.FileInfos
+        Dim folderInfoSource As PluginBase.Component.FolderInfos
+        Dim folderInfoDestination As PluginBase.Component.FolderInfos
 
         TraceHelp.DebutTrace(Me.GetType.ToString(), "Init")
 
         Try
             'Finalisation initialisation
-            Dim state As Interop.AssignedUnit.ReadyState = My.Component.Init.CommonTasks()
-            If state.ReadyState <> Interop.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            Dim state As PluginBase.AssignedUnit.ReadyState = My.Component.Init.CommonTasks()
+            If state.ReadyState <> PluginBase.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "Init")
                 Return state
             End If
 
-            folderInfoSource = New Interop.Component.FolderInfos()
+            folderInfoSource = New PluginBase.Component.FolderInfos()
             folderInfoSource.SourceFolder = Paths.SourceFilePath
             folderInfoSource.DestinationFolder = Paths.Workingfolder
 
@@ -205,14 +205,14 @@ Friend Class AU7x6114
     ''' Post-Afficher l'unité affectée
     ''' </summary>
     ''' <returns>Interop.AssignedUnit</returns>
-    Public Overrides Function InitComplete() As Interop.AssignedUnit.ReadyState
+    Public Overrides Function InitComplete() As PluginBase.AssignedUnit.ReadyState
 
         TraceHelp.DebutTrace(Me.GetType.ToString(), "InitComplete")
 
         Try
             'Finalisation initialisation
-            Dim state As Interop.AssignedUnit.ReadyState = My.Component.InitComplete.CommonTasks()
-            If state.ReadyState <> Interop.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            Dim state As PluginBase.AssignedUnit.ReadyState = My.Component.InitComplete.CommonTasks()
+            If state.ReadyState <> PluginBase.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "InitComplete")
                 Return state
             End If
@@ -231,7 +231,7 @@ Friend Class AU7x6114
 
             'Finalisation initialisation
             state = My.Component.InitComplete.FinalTasks()
-            If state.ReadyState <> Interop.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> PluginBase.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "InitComplete")
                 Return state
             End If
@@ -256,7 +256,7 @@ Friend Class AU7x6114
     ''' Pre-tester l'unité affectée
     ''' </summary>
     ''' <returns>Interop.AssignedUnit</returns>
-    Public Overrides Function PreTest() As Interop.AssignedUnit.ReadyState
+    Public Overrides Function PreTest() As PluginBase.AssignedUnit.ReadyState
         ' The Explorer checked below must exist before Activate brings the client window
         ' forward for the test.
         Dim jalralorFolder As MAPIFolder = Nothing
@@ -265,14 +265,14 @@ Friend Class AU7x6114
 
         Try
 
-            Dim state As Interop.AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks()
-            If state.ReadyState <> Interop.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            Dim state As PluginBase.AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks()
+            If state.ReadyState <> PluginBase.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return state
             End If
 
             'Vérifier avant de tester 
             state = My.Component.PreTest.hasExplorer()
-            If state.ReadyState <> Interop.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> PluginBase.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return state
             End If
 
@@ -281,7 +281,7 @@ Friend Class AU7x6114
 
             'Finalisation PreTest
             state = My.Component.PreTest.FinalTasks()
-            If state.ReadyState <> Interop.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> PluginBase.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return state
             End If
@@ -306,7 +306,7 @@ Friend Class AU7x6114
     ''' Tester l'unité affectée
     ''' </summary>
     ''' <returns>Interop.AssignedUnit</returns>
-    Public Overrides Function Test(ByRef result As TelbeFen.Mediaplus.Client.Plugin.Interfaces.AssignedUnit.Result) As Interop.AssignedUnit.ReadyState
+    Public Overrides Function Test(ByRef result As TelbeFen.Mediaplus.Client.Plugin.Interfaces.AssignedUnit.Result) As PluginBase.AssignedUnit.ReadyState
 
         TraceHelp.DebutTrace(Me.GetType.ToString(), "Test")
 
@@ -325,7 +325,7 @@ Friend Class AU7x6114
             If handle.ToInt32 = 0 Then
                 result.Score = 0
                 result.Message = DirectCast(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_A")
-                Return New Interop.AssignedUnit.ReadyState(Interop.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New PluginBase.AssignedUnit.ReadyState(PluginBase.AssignedUnit.ReadyState.EnuReadyState.Ok)
             Else
                 'Applying the test result
                 result.Score = 100
@@ -345,27 +345,27 @@ Friend Class AU7x6114
 
         TraceHelp.FinTrace(Me.GetType.ToString(), "Test")
 
-        Return New Interop.AssignedUnit.ReadyState(Interop.AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New PluginBase.AssignedUnit.ReadyState(PluginBase.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     ''' <summary>
     ''' Post-tester l'unité affectée
     ''' </summary>
     ''' <returns>Interop.AssignedUnit</returns>
-    Public Overrides Function TestComplete() As Interop.AssignedUnit.ReadyState
+    Public Overrides Function TestComplete() As PluginBase.AssignedUnit.ReadyState
 
         TraceHelp.DebutTrace(Me.GetType.ToString(), "TestComplete")
 
         Try
 
             'Partie 1: Finalisation du testComplete
-            Dim state As Interop.AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks()
+            Dim state As PluginBase.AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks()
             ' When CommonTasks is not Ready, only the registry values saved in PreInit are
             ' restored, and not for Reboot. On this path the user parameters and the reminder
             ' setting are not written back.
-            If state.ReadyState <> Interop.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> PluginBase.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Restaurer les parametres avant la sortie
-                If state.ReadyState <> Interop.AssignedUnit.ReadyState.EnuReadyState.Reboot Then
+                If state.ReadyState <> PluginBase.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     ' Counterpart of SaveRegistryValues in PreInit. It runs on this early path
                     ' and again in part 3 of the normal path.
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)

@@ -87,26 +87,26 @@ Class AU7x6116
         Try
             Dim _result As Plugin.Base.AssignedUnit.ReadyState
             _result = My.Component.PreInit.initAU(Resources)
-            If _result.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If _result.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return _result
             End If
             _result = My.Component.PreInit.IsValidApplication
-            If _result.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If _result.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return _result
             End If
             _result = My.Component.PreInit.IsDialogBoxClosed
-            If _result.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If _result.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return _result
             End If
             ' Registry values are saved before CommonTasks runs, so TestComplete can put back
             ' the user's own settings.
             My.Component.PreInit.SaveRegistryValues(userParams)
             _result = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Paths)
-            If _result.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If _result.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return _result
             End If
             _result = My.Component.PreInit.isCorrectAccount
-            If _result.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If _result.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return _result
             End If
             ' User parameters are saved only once the application and account checks have
@@ -115,7 +115,7 @@ Class AU7x6116
             ' The exercise starts with the Tasks folder shown in a maximized window.
             commonTools.displayExplorer(OlDefaultFolders.olFolderTasks, OlWindowState.olMaximized)
             _result = My.Component.PreInit.FinalTasks
-            If _result.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If _result.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return _result
             End If
@@ -148,7 +148,7 @@ Class AU7x6116
         Try
             Dim _result As Plugin.Base.AssignedUnit.ReadyState
             _result = My.Component.Init.CommonTasks()
-            If _result.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If _result.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return _result
             End If
@@ -186,7 +186,7 @@ Class AU7x6116
         Try
             Dim _result As Plugin.Base.AssignedUnit.ReadyState
             _result = My.Component.InitComplete.CommonTasks()
-            If _result.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If _result.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return _result
             End If
@@ -204,7 +204,7 @@ Class AU7x6116
                     DirectCast(currentInspector.CurrentItem, TaskItem).UserProperties.Add("JALRALOR", OlUserPropertyType.olText)
             Next
             _result = My.Component.InitComplete.FinalTasks
-            If _result.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If _result.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return _result
             End If
@@ -234,18 +234,18 @@ Class AU7x6116
 
             ' Insertions des traitements communs à tous les components du même type
             _result = My.Component.PreTest.CommonTasks()
-            If _result.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If _result.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return _result
             End If
 
             ' The test cannot run unless Outlook has an explorer window.
             _result = My.Component.PreTest.hasExplorer
-            If _result.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If _result.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return _result
             End If
             My.Component.ApplicationManager.Activate(False)
             _result = My.Component.PreTest.FinalTasks
-            If _result.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If _result.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return _result
             End If
@@ -283,7 +283,7 @@ Class AU7x6116
             If listTask.Count = 0 Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
-                Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             ' The first new task that is open in a window is brought to the front, so the
             ' learner sees it during feedback.
@@ -297,7 +297,7 @@ Class AU7x6116
             If item Is Nothing Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
-                Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             Else
                 If commonTools.isInspectorOpened(item.GetInspector) Then DirectCast(item.GetInspector, Inspector).Activate()
                 result.Score = 100
@@ -316,7 +316,7 @@ Class AU7x6116
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString, "Test")
-        Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
 
@@ -331,11 +331,11 @@ Class AU7x6116
         Try
             Dim _result As Plugin.Base.AssignedUnit.ReadyState
             _result = My.Component.TestComplete.CommonTasks()
-            If _result.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If _result.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' When the common step fails without being a cancel, the registry values saved
                 ' in PreInit are still put back before returning. On a cancel they are left as
                 ' they are.
-                If _result.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Cancel Then
+                If _result.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     My.Component.TestComplete.RestoreRegistryValues(userParams)
                 End If
                 Return _result

@@ -86,7 +86,7 @@ Friend Class AU7x6117
             Dim readyState As ReadyState = My.Component.PreInit.initAU(Me.Resources)
             ' Each check returns its non-valid state at once, so later steps run only when all
             ' earlier checks passed.
-            If Not readyState.ReadyState = ReadyState.EnuReadyState.Valid Then
+            If Not readyState.ReadyState = ReadyState.EnuReadyState.Ok Then
                 Return readyState
             End If
             '*************************************
@@ -94,13 +94,13 @@ Friend Class AU7x6117
             '*************************************
             'Determiner si l'application reussie à se charger
             readyState = My.Component.PreInit.IsValidApplication
-            If Not readyState.ReadyState = ReadyState.EnuReadyState.Valid Then
+            If Not readyState.ReadyState = ReadyState.EnuReadyState.Ok Then
                 Return readyState
             End If
             '***************************************
             'Determine si la boite de dialogue est fermée
             readyState = My.Component.PreInit.IsDialogBoxClosed
-            If Not readyState.ReadyState = ReadyState.EnuReadyState.Valid Then
+            If Not readyState.ReadyState = ReadyState.EnuReadyState.Ok Then
                 Return readyState
             End If
             '***************************************
@@ -109,13 +109,13 @@ Friend Class AU7x6117
 
             '***************************************
             readyState = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Me.Paths)
-            If Not readyState.ReadyState = ReadyState.EnuReadyState.Valid Then
+            If Not readyState.ReadyState = ReadyState.EnuReadyState.Ok Then
                 Return readyState
             End If
 
             'verifier si le compte utilisé est correct
             readyState = My.Component.PreInit.isCorrectAccount()
-            If Not readyState.ReadyState = ReadyState.EnuReadyState.Valid Then
+            If Not readyState.ReadyState = ReadyState.EnuReadyState.Ok Then
                 Return readyState
             End If
             '********************************************************
@@ -129,7 +129,7 @@ Friend Class AU7x6117
             '***************************************
             'Finaliser les traitements communs de l'UA
             readyState = My.Component.PreInit.FinalTasks
-            If Not readyState.ReadyState = ReadyState.EnuReadyState.Valid Then
+            If Not readyState.ReadyState = ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return readyState
             End If
@@ -170,7 +170,7 @@ Friend Class AU7x6117
             '*************************************
             'Execution des taches communs à l'initialisation des UA
             Dim readyState As ReadyState = My.Component.Init.CommonTasks
-            If Not readyState.ReadyState = ReadyState.EnuReadyState.Valid Then
+            If Not readyState.ReadyState = ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "Init")
                 Return readyState
             End If
@@ -222,7 +222,7 @@ Friend Class AU7x6117
             '************************************
             'Execution des taches communes à la fin de l'initialisation des UA
             Dim readyState As ReadyState = My.Component.InitComplete.CommonTasks
-            If Not readyState.ReadyState = ReadyState.EnuReadyState.Valid Then
+            If Not readyState.ReadyState = ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "InitComplete")
                 Return readyState
             End If
@@ -297,7 +297,7 @@ Friend Class AU7x6117
             Next
 
             readyState = My.Component.InitComplete.FinalTasks
-            If Not readyState.ReadyState = ReadyState.EnuReadyState.Valid Then
+            If Not readyState.ReadyState = ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "InitComplete")
                 Return readyState
             End If
@@ -333,13 +333,13 @@ Friend Class AU7x6117
             '************************************
             'Execution des taches communes au pré-test des UA
             Dim readyState As ReadyState = My.Component.PreTest.CommonTasks
-            If Not readyState.ReadyState = ReadyState.EnuReadyState.Valid Then
+            If Not readyState.ReadyState = ReadyState.EnuReadyState.Ok Then
                 Return readyState
             End If
 
             'Execution des taches specifiques au pré-test des UA
             readyState = My.Component.PreTest.hasExplorer
-            If Not readyState.ReadyState = ReadyState.EnuReadyState.Valid Then
+            If Not readyState.ReadyState = ReadyState.EnuReadyState.Ok Then
                 Return readyState
             End If
 
@@ -348,7 +348,7 @@ Friend Class AU7x6117
             My.Component.ApplicationManager.Activate(False)
 
             readyState = My.Component.PreTest.FinalTasks
-            If Not readyState.ReadyState = ReadyState.EnuReadyState.Valid Then
+            If Not readyState.ReadyState = ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return readyState
             End If
@@ -385,7 +385,7 @@ Friend Class AU7x6117
                 ' The wrong folder scores 0 but still returns Valid. A failed attempt is a
                 ' result, not an error.
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
-                Return New ReadyState(ReadyState.EnuReadyState.Valid)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             listNote = getListOfNewNote()
@@ -394,7 +394,7 @@ Friend Class AU7x6117
             If listNote.Count = 0 Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
-                Return New ReadyState(ReadyState.EnuReadyState.Valid)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' Find returns the first new note whose window is open, or Nothing when all were
@@ -424,7 +424,7 @@ Friend Class AU7x6117
             Throw wae
         End Try
         TraceHelp.FinTrace(Me.GetType().ToString, "Test")
-        Return New ReadyState(ReadyState.EnuReadyState.Valid)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
     End Function
 
 
@@ -444,11 +444,11 @@ Friend Class AU7x6117
             '*************************************
             'Finaliser les traitements de l'UA
             readyState = My.Component.TestComplete.CommonTasks
-            If Not readyState.ReadyState = ReadyState.EnuReadyState.Valid Then
+            If Not readyState.ReadyState = ReadyState.EnuReadyState.Ok Then
 
                 ' An Interrupted state skips the registry restore. Every other non-valid state
                 ' restores it before returning.
-                If Not readyState.ReadyState = ReadyState.EnuReadyState.Interrupted Then
+                If Not readyState.ReadyState = ReadyState.EnuReadyState.Ok Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
                 Return readyState

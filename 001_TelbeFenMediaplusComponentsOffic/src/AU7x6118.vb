@@ -75,17 +75,17 @@ Friend Class AU7x6118
 
             ' initialisation UA
             enReadyState = My.Component.PreInit.initAU(Me.Resources)
-            If enReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.IsOk Then
+            If enReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 'vérification de la version d'office 
 
                 enReadyState = My.Component.PreInit.IsValidApplication()
-                If enReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.IsOk Then
+                If enReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                     'vérification qu'il n'y a pas de dialogue ouvert
 
                     enReadyState = My.Component.PreInit.IsDialogBoxClosed
-                    If enReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.IsOk Then
+                    If enReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                         'enregistrement des valeurs de registre 
                         My.Component.PreInit.SaveRegistryValues(Me.userParameters)
@@ -93,11 +93,11 @@ Friend Class AU7x6118
 
                         'Ouverture application, fichier
                         enReadyState = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Me.Paths)
-                        If enReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.IsOk Then
+                        If enReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                             'vérif et paramétrage du compte utilisateur Jalralor
                             enReadyState = My.Component.PreInit.isCorrectAccount()
-                            If enReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.IsOk Then
+                            If enReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                                 'Sauvegarde des paramètres utilisateurs à modifier  
                                 My.Component.PreInit.SaveParamUser(Me.userParameters)
@@ -109,7 +109,7 @@ Friend Class AU7x6118
 
                                 ' Only a failed FinalTasks returns here. When every check is OK,
                                 ' execution falls through to MyBase.PreInit.
-                                If enReadyState.ReadyState <> enReadyState.enuReadyState.IsOk Then
+                                If enReadyState.ReadyState <> enReadyState.enuReadyState.Ok Then
                                     Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                                     Return enReadyState
                                 End If
@@ -175,7 +175,7 @@ Friend Class AU7x6118
             ' Traitements communs
             Dim enReadyState As Client.Plugin.Base.AssignedUnit.ReadyState
             enReadyState = My.Component.Init.CommonTasks()
-            If enReadyState.ReadyState <> enReadyState.enuReadyState.IsOk Then
+            If enReadyState.ReadyState <> enReadyState.enuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return enReadyState
             End If
@@ -256,7 +256,7 @@ Friend Class AU7x6118
     Public Overrides Function InitComplete() As Client.Plugin.Base.AssignedUnit.ReadyState
 
         Dim oControl As Microsoft.Office.Core.CommandBarControl
-        Dim jalralorView As View = Nothing
+        Dim jalralorView As Microsoft.Office.Interop.Outlook.View = Nothing
 
         Tools.TraceHelp.DebutTrace(Me.GetType.ToString, "InitComplete")
         Try
@@ -265,7 +265,7 @@ Friend Class AU7x6118
             ' Traitements communs
             Dim enReadyState As Client.Plugin.Base.AssignedUnit.ReadyState
             enReadyState = My.Component.InitComplete.CommonTasks()
-            If enReadyState.ReadyState <> enReadyState.enuReadyState.IsOk Then
+            If enReadyState.ReadyState <> enReadyState.enuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return enReadyState
             End If
@@ -277,7 +277,7 @@ Friend Class AU7x6118
 
             ' Traitements communs
             enReadyState = My.Component.InitComplete.FinalTasks()
-            If enReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.IsOk Then
+            If enReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return enReadyState
             End If
@@ -322,12 +322,12 @@ Friend Class AU7x6118
             ' Traitements communs
             Dim enReadyState As Client.Plugin.Base.AssignedUnit.ReadyState
             enReadyState = My.Component.PreTest.CommonTasks()
-            If enReadyState.ReadyState <> enReadyState.enuReadyState.IsOk Then
+            If enReadyState.ReadyState <> enReadyState.enuReadyState.Ok Then
                 Return enReadyState
             End If
 
             enReadyState = My.Component.PreTest.hasExplorer()
-            If enReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.IsOk Then
+            If enReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return enReadyState
             End If
 
@@ -336,31 +336,31 @@ Friend Class AU7x6118
 
             'verifier que c'est le bon explorer
             enReadyState = My.Component.PreTest.hasCorrectExplorer(My.Component.ApplicationManager.Application.ActiveExplorer, OlItemType.olContactItem)
-            If enReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.IsOk Then
+            If enReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return enReadyState
             End If
 
 
             jalralorFolder = jalralorManager.getJalralorExerciseFolder(OlDefaultFolders.olFolderContacts)
             enReadyState = My.Component.PreTest.FolderExists(jalralorFolder)
-            If enReadyState.ReadyState <> enReadyState.enuReadyState.IsOk Then
+            If enReadyState.ReadyState <> enReadyState.enuReadyState.Ok Then
                 Return enReadyState
             End If
 
             enReadyState = My.Component.PreTest.isFolderActive(jalralorFolder)
-            If enReadyState.ReadyState <> enReadyState.enuReadyState.IsOk Then
+            If enReadyState.ReadyState <> enReadyState.enuReadyState.Ok Then
                 Return enReadyState
             End If
 
 
             ' The name "JALRALOR" must match the view applied in InitComplete.
             enReadyState = My.Component.PreTest.isCurrentViewActive("JALRALOR", OlViewType.olTableView, jalralorFolder)
-            If enReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.IsOk Then
+            If enReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return enReadyState
             End If
 
             enReadyState = My.Component.PreTest.isJalralorFolderNumberItemsCorrect(jalralorFolder)
-            If enReadyState.ReadyState <> enReadyState.enuReadyState.IsOk Then
+            If enReadyState.ReadyState <> enReadyState.enuReadyState.Ok Then
                 Return enReadyState
             End If
 
@@ -387,7 +387,7 @@ Friend Class AU7x6118
             'verfier qu ont a toujours les categories
             For i As Integer = 1 To 3
                 enReadyState = My.Component.PreTest.hasStillCategory(My.Component.Resources.AuResources.GetStringValue("category_name_" & i.ToString))
-                If enReadyState.ReadyState <> enReadyState.enuReadyState.IsOk Then
+                If enReadyState.ReadyState <> enReadyState.enuReadyState.Ok Then
                     Return enReadyState
                 End If
             Next
@@ -395,7 +395,7 @@ Friend Class AU7x6118
 
             ' Traitements communs
             enReadyState = My.Component.PreTest.FinalTasks()
-            If enReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.IsOk Then
+            If enReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return enReadyState
             End If
@@ -446,7 +446,7 @@ Friend Class AU7x6118
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 ' The step returns IsOk even when the score is 0. The outcome travels only in
                 ' result.Score and result.Message, which are always either 0 or 100.
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.IsOk)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Cas etape 1
@@ -457,7 +457,7 @@ Friend Class AU7x6118
             If oContactSuppl.Categories Is Nothing Or oContactHenr.Categories Is Nothing Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.IsOk)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Or evaluates both operands, so hasCategory runs on both contacts. This only works
@@ -466,7 +466,7 @@ Friend Class AU7x6118
             If Not hasCategory(oContactSuppl) Or Not hasCategory(oContactHenr) Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.IsOk)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             result.Score = 100
@@ -487,7 +487,7 @@ Friend Class AU7x6118
         End Try
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test")
 
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.IsOk)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -503,11 +503,11 @@ Friend Class AU7x6118
             ' Traitements communs
             Dim enReadyState As Client.Plugin.Base.AssignedUnit.ReadyState
             enReadyState = My.Component.TestComplete.CommonTasks()
-            If enReadyState.ReadyState <> enReadyState.enuReadyState.IsOk Then
+            If enReadyState.ReadyState <> enReadyState.enuReadyState.Ok Then
                 ' When the common tasks fail, the registry values saved in PreInit are still
                 ' restored, unless the state is IsAlreadyOk. Everything else below is then
                 ' skipped.
-                If enReadyState.ReadyState <> enReadyState.enuReadyState.IsAlreadyOk Then
+                If enReadyState.ReadyState <> enReadyState.enuReadyState.Ok Then
                     My.Component.TestComplete.RestoreRegistryValues(Me.userParameters)
 
                 End If

@@ -59,25 +59,25 @@ Friend Class AU7x6119
             ' Each check returns its own ReadyState unchanged when not Ready, so the caller
             ' sees which check stopped the step. Later steps do not run.
             r = My.Component.PreInit.initAU(Resources)
-            If Not r.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then Return r
+            If Not r.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then Return r
 
             ' Registry values are saved only after the application is validated and the dialog
             ' box check passes. They are saved before CommonTasks and the account check, so
             ' they are captured even when those return not Ready.
             r = My.Component.PreInit.IsValidApplication
-            If Not r.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then Return r
+            If Not r.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then Return r
 
             r = My.Component.PreInit.IsDialogBoxClosed
-            If Not r.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then Return r
+            If Not r.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then Return r
 
             'Enregistre les valeurs de la base de registres
             My.Component.PreInit.SaveRegistryValues(userParameters)
 
             'Effectue les tâches communes à toutes les UO
             r = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Me.Paths)
-            If Not r.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then Return r
+            If Not r.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then Return r
             r = My.Component.PreInit.isCorrectAccount
-            If Not r.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then Return r
+            If Not r.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then Return r
 
             'Sauvegarde certains paramètres utilisateurs
             My.Component.PreInit.SaveParamUser(userParameters)
@@ -86,7 +86,7 @@ Friend Class AU7x6119
             Me.common.displayExplorer(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderContacts, Microsoft.Office.Interop.Outlook.OlWindowState.olMaximized)
             'Effectue les tâche de fin 
             r = My.Component.PreInit.FinalTasks
-            If Not r.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not r.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return r
             End If
@@ -126,7 +126,7 @@ Friend Class AU7x6119
             'Réalise les tâches communes à toutes les UAs
             r = My.Component.Init.CommonTasks
             ' A CommonTasks state other than Ready ends Init before the folder is displayed.
-            If Not r.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not r.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return r
             End If
@@ -181,7 +181,7 @@ Friend Class AU7x6119
             r = My.Component.InitComplete.CommonTasks
             ' A CommonTasks state other than Ready ends InitComplete before any help window is
             ' looked for or closed.
-            If Not r.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not r.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return r
             End If
@@ -209,7 +209,7 @@ Friend Class AU7x6119
             r = My.Component.InitComplete.FinalTasks
             ' A FinalTasks state other than Ready is returned as is instead of the base
             ' InitComplete result.
-            If Not r.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not r.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return r
             End If
@@ -240,14 +240,14 @@ Friend Class AU7x6119
             Dim r As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
             'Réalise les tâches communes à toutes les UO ne necéccitant pas le Navigateur
             r = My.Component.PreTest.CommonTasks
-            If Not r.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then Return r
+            If Not r.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then Return r
             ' PreTest stops unless hasExplorer reports Ready.
             r = My.Component.PreTest.hasExplorer
-            If Not r.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then Return r
+            If Not r.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then Return r
             My.Component.ApplicationManager.Activate(False)
             'Effectue les tâches de fin
             r = My.Component.PreTest.FinalTasks
-            If Not r.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not r.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return r
             End If
@@ -293,7 +293,7 @@ Friend Class AU7x6119
             If hwnd.ToInt32 = 0 Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
-                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             ' Scoring is all or nothing: 0 when no window is found, 100 when one is found. The
             ' found window is brought to the front first.
@@ -315,7 +315,7 @@ Friend Class AU7x6119
         End Try
 
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test")
-        Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 #End Region
 
@@ -329,11 +329,11 @@ Friend Class AU7x6119
             Dim r As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
             'Réalise les tâches communes à toutes les UAs
             r = My.Component.TestComplete.CommonTasks
-            If Not r.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not r.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' When CommonTasks is not Ready, registry values are still restored unless the
                 ' state is Error. An Error state returns with nothing restored, and
                 ' RestoreParamUser is skipped on every early return.
-                If Not r.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Error Then My.Component.TestComplete.RestoreRegistryValues(userParameters)
+                If Not r.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 Return r
             End If
             ' Same search as in Test. A help window opened by the learner is closed before the

@@ -82,18 +82,18 @@ Class AU7x6201
             preInit_Status = My.Component.PreInit.initAU(Resources)
             ' Each check returns its status on the first result that is not Ready, and the
             ' remaining steps are skipped.
-            If (preInit_Status.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (preInit_Status.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Return preInit_Status
             End If
             ' Testing Outlook Application
             preInit_Status = My.Component.PreInit.IsValidApplication()
-            If (preInit_Status.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (preInit_Status.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Return preInit_Status
             End If
 
             ' Testing if dialog box are open
             preInit_Status = My.Component.PreInit.IsDialogBoxClosed()
-            If (preInit_Status.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (preInit_Status.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Return preInit_Status
             End If
 
@@ -103,13 +103,13 @@ Class AU7x6201
 
             preInit_Status = My.Component.PreInit.CommonTasks(AuResources.ApplicationProcessName, Paths)
 
-            If (preInit_Status.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (preInit_Status.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Return preInit_Status
             End If
 
             'controle le compte par defaut
             preInit_Status = My.Component.PreInit.isCorrectAccount()
-            If (preInit_Status.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (preInit_Status.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Return preInit_Status
             End If
 
@@ -119,7 +119,7 @@ Class AU7x6201
             ' to start from.
             common.displayExplorer(OlDefaultFolders.olFolderInbox, OlWindowState.olMaximized)
             preInit_Status = My.Component.PreInit.FinalTasks()
-            If (preInit_Status.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (preInit_Status.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return (preInit_Status)
             End If
@@ -159,7 +159,7 @@ Class AU7x6201
 
             Dim init_status As Client.Plugin.Base.AssignedUnit.ReadyState
             init_status = My.Component.Init.CommonTasks()
-            If (init_status.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (init_status.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
                 Return (init_status)
             End If
@@ -217,7 +217,7 @@ Class AU7x6201
         Try
             Dim initComplete_Status As Client.Plugin.Base.AssignedUnit.ReadyState
             initComplete_Status = My.Component.InitComplete.CommonTasks()
-            If (initComplete_Status.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (initComplete_Status.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return (initComplete_Status)
             End If
@@ -236,7 +236,7 @@ Class AU7x6201
             ' before the exercise cannot match the criteria by itself.
             My.Component.ApplicationManager.Application.ActiveExplorer.ClearSearch()
             initComplete_Status = My.Component.InitComplete.FinalTasks()
-            If (initComplete_Status.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (initComplete_Status.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return (initComplete_Status)
             End If
@@ -271,13 +271,13 @@ Class AU7x6201
         Try
             Dim pretest_status As Client.Plugin.Base.AssignedUnit.ReadyState
             pretest_status = My.Component.PreTest.CommonTasks()
-            If (pretest_status.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (pretest_status.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Return (pretest_status)
             End If
 
             'verifier s'il y a une instance de l'explorater d'apres la classe avant d'activer l'explorer
             pretest_status = My.Component.PreTest.hasExplorer()
-            If (pretest_status.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (pretest_status.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Return (pretest_status)
             End If
 
@@ -289,19 +289,19 @@ Class AU7x6201
             ' A missing exercise folder stops PreTest with that status before the item check is
             ' reached.
             pretest_status = My.Component.PreTest.FolderExists(ffolder)
-            If (pretest_status.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (pretest_status.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Return (pretest_status)
             End If
 
 
             ' The test phase only starts if the item "mail-5" is present in the exercise folder.
             pretest_status = My.Component.PreTest.hasCorrectItemInFolder("mail-5", ffolder, True)
-            If (pretest_status.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (pretest_status.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Return (pretest_status)
             End If
 
             pretest_status = My.Component.PreTest.FinalTasks()
-            If (pretest_status.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (pretest_status.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return (pretest_status)
             End If
@@ -351,19 +351,19 @@ Class AU7x6201
                     If ApplicationManager.Application.ActiveExplorer.CurrentFolder.FolderPath.ToLower() <> jalralorManager.getJalralorExerciseFolder(OlDefaultFolders.olFolderInbox).FolderPath.ToLower() Then
                         result.Score = 0
                         result.Message = AuResources.GetStringValue("Html_Response_B")
-                        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                     End If
                 Else
                     result.Score = 0
                     result.Message = AuResources.GetStringValue("Html_Response_B")
-                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
                 result.Score = 100
                 result.Message = AuResources.HtmlWellDone
             Else
                 result.Score = 0
                 result.Message = AuResources.GetStringValue("Html_Response_A")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
         Catch wex As WindowsApplicationException
@@ -380,7 +380,7 @@ Class AU7x6201
 
         TraceHelp.FinTrace(Me.GetType().ToString(), "Test")
         ' Reached only on the 100 score path. The zero-score paths return from inside the Try.
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     ''' <summary>
@@ -397,11 +397,11 @@ Class AU7x6201
 
             Dim testcomplete_Status As Client.Plugin.Base.AssignedUnit.ReadyState
             testcomplete_Status = My.Component.TestComplete.CommonTasks()
-            If (testcomplete_Status.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (testcomplete_Status.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 ' If CommonTasks fails, the registry is restored unless the unit must be
                 ' reinitialized. Either way, the search clearing, parameter restore and view
                 ' deletion below are skipped.
-                If (testcomplete_Status.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.AuMustBeReInitialized) Then
+                If (testcomplete_Status.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
 

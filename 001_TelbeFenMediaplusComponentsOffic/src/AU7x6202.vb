@@ -82,17 +82,17 @@ Friend Class AU7x6202
         Try
 
             Dim readyState = My.Component.PreInit.initAU(Resources)
-            If readyState.ReadyState <> ReadyState.EnuReadyState.CONTINUE Then
+            If readyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return readyState
             End If
 
             readyState = My.Component.PreInit.IsValidApplication()
-            If readyState.ReadyState <> ReadyState.EnuReadyState.CONTINUE Then
+            If readyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return readyState
             End If
 
             readyState = My.Component.PreInit.IsDialogBoxClosed()
-            If readyState.ReadyState <> ReadyState.EnuReadyState.CONTINUE Then
+            If readyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return readyState
             End If
 
@@ -102,12 +102,12 @@ Friend Class AU7x6202
 
             ' execute common tasks
             readyState = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Paths)
-            If readyState.ReadyState <> ReadyState.EnuReadyState.CONTINUE Then
+            If readyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return readyState
             End If
 
             readyState = My.Component.PreInit.isCorrectAccount()
-            If readyState.ReadyState <> ReadyState.EnuReadyState.CONTINUE Then
+            If readyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return readyState
             End If
 
@@ -117,7 +117,7 @@ Friend Class AU7x6202
             common.displayExplorer(OlDefaultFolders.olFolderInbox, OlWindowState.olMaximized)
 
             readyState = My.Component.PreInit.FinalTasks()
-            If readyState.ReadyState <> ReadyState.EnuReadyState.CONTINUE Then
+            If readyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return readyState
 
@@ -150,7 +150,7 @@ Friend Class AU7x6202
         TraceHelp.DebutTrace(Me.GetType.ToString(), "Init")
         Try
             Dim readyState = My.Component.Init.CommonTasks()
-            If readyState.ReadyState <> ReadyState.EnuReadyState.CONTINUE Then
+            If readyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "Init")
                 Return readyState
             End If
@@ -201,7 +201,7 @@ Friend Class AU7x6202
         Try
 
             Dim readyState = My.Component.InitComplete.CommonTasks()
-            If readyState.ReadyState <> ReadyState.EnuReadyState.CONTINUE Then
+            If readyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "InitComplete")
                 Return readyState
             End If
@@ -219,7 +219,7 @@ Friend Class AU7x6202
             common.emptyTheFolder(Paths.Workingfolder)
 
             readyState = My.Component.InitComplete.FinalTasks()
-            If readyState.ReadyState <> ReadyState.EnuReadyState.CONTINUE Then
+            If readyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "InitComplete")
                 Return readyState
             End If
@@ -253,12 +253,12 @@ Friend Class AU7x6202
         Try
 
             Dim readyState = My.Component.PreTest.CommonTasks()
-            If readyState.ReadyState <> ReadyState.EnuReadyState.CONTINUE Then
+            If readyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return readyState
             End If
 
             readyState = My.Component.PreTest.hasExplorer()
-            If readyState.ReadyState <> ReadyState.EnuReadyState.CONTINUE Then
+            If readyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return readyState
             End If
 
@@ -266,7 +266,7 @@ Friend Class AU7x6202
             My.Component.ApplicationManager.Activate(False)
 
             readyState = My.Component.PreTest.hasCorrectExplorer(My.Component.ApplicationManager.Application.ActiveExplorer, OlItemType.olMailItem)
-            If readyState.ReadyState <> ReadyState.EnuReadyState.CONTINUE Then
+            If readyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return readyState
             End If
 
@@ -274,29 +274,29 @@ Friend Class AU7x6202
             jalralorFolder = jalralorManager.getJalralorExerciseFolder(OlDefaultFolders.olFolderInbox)
 
             readyState = My.Component.PreTest.FolderExists(jalralorFolder)
-            If readyState.ReadyState <> ReadyState.EnuReadyState.CONTINUE Then
+            If readyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return readyState
             End If
 
             readyState = My.Component.PreTest.isFolderActive(jalralorFolder)
-            If readyState.ReadyState <> ReadyState.EnuReadyState.CONTINUE Then
+            If readyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return readyState
             End If
 
             readyState = My.Component.PreTest.isJalralorFolderNumberItemsCorrect(jalralorFolder)
-            If readyState.ReadyState <> ReadyState.EnuReadyState.CONTINUE Then
+            If readyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return readyState
             End If
 
             ' Test casts the current view to TableView, so requiring the JALRALOR table view here
             ' keeps that cast from failing.
             readyState = My.Component.PreTest.isCurrentViewActive("JALRALOR", OlViewType.olTableView, jalralorFolder)
-            If readyState.ReadyState <> ReadyState.EnuReadyState.CONTINUE Then
+            If readyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return readyState
             End If
 
             readyState = My.Component.PreTest.FinalTasks()
-            If readyState.ReadyState <> ReadyState.EnuReadyState.CONTINUE Then
+            If readyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return readyState
             End If
@@ -351,12 +351,12 @@ Friend Class AU7x6202
             If Not isGroupField And Not isFromSorted Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
-                Return New ReadyState(ReadyState.EnuReadyState.CONTINUE)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             ElseIf Not isArrangeByFrom And isFromSorted Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
-                Return New ReadyState(ReadyState.EnuReadyState.CONTINUE)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             Else
                 result.Score = 100
                 result.Message = My.Component.Resources.AuResources.HtmlWellDone
@@ -380,7 +380,7 @@ Friend Class AU7x6202
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString(), "Test")
-        Return New ReadyState(ReadyState.EnuReadyState.CONTINUE)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -388,12 +388,12 @@ Friend Class AU7x6202
         TraceHelp.DebutTrace(Me.GetType.ToString(), "TestComplete")
         Try
             Dim readyState = My.Component.TestComplete.CommonTasks()
-            If readyState.ReadyState <> ReadyState.EnuReadyState.CONTINUE Then
+            If readyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
 
 
                 ' When CommonTasks does not continue, registry values are still restored unless
                 ' the state is STOP, and the rest of the clean-up below is skipped.
-                If readyState.ReadyState <> ReadyState.EnuReadyState.STOP Then
+                If readyState.ReadyState <> ReadyState.EnuReadyState.Ko Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
                 Return readyState

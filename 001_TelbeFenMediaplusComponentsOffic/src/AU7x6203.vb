@@ -63,28 +63,28 @@ Friend Class AU7x6203
 		Try
 			' the AU is applied only in one application
 			Dim ret = My.Component.PreInit.initAU(Resources)
-			If ret.ReadyState <> ReadyState.EnuReadyState.Ready Then
+			If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				Return ret
 			End If
 			ret = My.Component.PreInit.IsValidApplication()
 
-			If ret.ReadyState <> ReadyState.EnuReadyState.Ready Then
+			If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				Return ret
 			End If
 			ret = My.Component.PreInit.IsDialogBoxClosed()
-			If ret.ReadyState <> ReadyState.EnuReadyState.Ready Then
+			If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				Return ret
 			End If
 			'save the current reg value
 			My.Component.PreInit.SaveRegistryValues(userParameters)
 			ret = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Paths)
-			If ret.ReadyState <> ReadyState.EnuReadyState.Ready Then
+			If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				Return ret
 			End If
 
 			ret = My.Component.PreInit.isCorrectAccount()
 
-			If ret.ReadyState <> ReadyState.EnuReadyState.Ready Then
+			If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				Return ret
 			End If
 
@@ -96,7 +96,7 @@ Friend Class AU7x6203
 			common.displayExplorer(OlDefaultFolders.olFolderInbox, OlWindowState.olMaximized)
 
 			ret = My.Component.PreInit.FinalTasks()
-			If ret.ReadyState <> ReadyState.EnuReadyState.Ready Then
+			If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
 				Return ret
 			End If
@@ -127,7 +127,7 @@ Friend Class AU7x6203
 		TraceHelp.DebutTrace(Me.GetType().ToString(), "Init")
 		Try
 			Dim ret = My.Component.Init.CommonTasks()
-			If ret.ReadyState <> ReadyState.EnuReadyState.Ready Then
+			If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
 				Return ret
 			End If
@@ -165,7 +165,7 @@ Friend Class AU7x6203
 		TraceHelp.DebutTrace(Me.GetType().ToString(), "InitComplete")
 		Try
 			Dim ret = My.Component.InitComplete.CommonTasks()
-			If ret.ReadyState <> ReadyState.EnuReadyState.Ready Then
+			If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
 				Return ret
 			End If
@@ -189,7 +189,7 @@ Friend Class AU7x6203
 			End If
 
 			ret = My.Component.InitComplete.FinalTasks()
-			If ret.ReadyState <> ReadyState.EnuReadyState.Ready Then
+			If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
 				Return ret
 			End If
@@ -214,24 +214,24 @@ Friend Class AU7x6203
 		TraceHelp.DebutTrace(Me.GetType().ToString(), "PreTest")
 		Try
 			Dim ret = My.Component.PreTest.CommonTasks()
-			If ret.ReadyState <> ReadyState.EnuReadyState.Ready Then
+			If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				Return ret
 			End If
 
 			ret = My.Component.PreTest.hasExplorer()
-			If ret.ReadyState <> ReadyState.EnuReadyState.Ready Then
+			If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				Return ret
 			End If
 			My.Component.ApplicationManager.Activate(False)
 			' The learner must finish with the active explorer showing a mail folder.
 			ret = My.Component.PreTest.hasCorrectExplorer(My.Component.ApplicationManager.Application.ActiveExplorer(), OlItemType.olMailItem)
 
-			If ret.ReadyState <> ReadyState.EnuReadyState.Ready Then
+			If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				Return ret
 			End If
 
 			ret = My.Component.PreTest.FinalTasks()
-			If ret.ReadyState <> ReadyState.EnuReadyState.Ready Then
+			If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
 				Return ret
 			End If
@@ -269,7 +269,7 @@ Friend Class AU7x6203
 			If listFinalFolder.Count = 0 Then
 				result.Score = 0
 				result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
-				Return New Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.Ready)
+				Return New Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.Ok)
 			End If
 
 			' Extra new folders don't lower the score; one matching folder among them is
@@ -278,7 +278,7 @@ Friend Class AU7x6203
 
 				result.Score = 0
 				result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
-				Return New Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.Ready)
+				Return New Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.Ok)
 
 			End If
 
@@ -298,7 +298,7 @@ Friend Class AU7x6203
 			Throw ee
 		End Try
 		TraceHelp.FinTrace(Me.GetType().ToString(), "Test")
-		Return New Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.Ready)
+		Return New Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.Ok)
 
 	End Function
 
@@ -312,8 +312,8 @@ Friend Class AU7x6203
 
 			' A Skipped state returns without restoring the registry; any other non-ready
 			' state still restores it, and RestoreParamUser is not called.
-			If ret.ReadyState <> ReadyState.EnuReadyState.Ready Then
-				If ret.ReadyState <> ReadyState.EnuReadyState.Skipped Then
+			If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
+				If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
 					My.Component.TestComplete.RestoreRegistryValues(userParameters)
 				End If
 				Return ret

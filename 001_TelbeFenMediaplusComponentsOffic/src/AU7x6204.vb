@@ -27,15 +27,15 @@ Friend Class AU7x6204
     ''' Shared target for the equalItem predicate. It is set by getListOfNewFolder and
     ''' deleteFolderSearch just before each Exists call.
     ''' </summary>
-    Dim currentFolder As Outlook.MAPIFolder = Nothing
+    Dim currentFolder As Microsoft.Office.Interop.Outlook.MAPIFolder = Nothing
     ''' <summary>
     ''' Filled once in InitComplete and read when finding new search folders.
     ''' </summary>
-    Dim listInitFolder As New Generic.List(Of Outlook.MAPIFolder)
+    Dim listInitFolder As New Generic.List(Of Microsoft.Office.Interop.Outlook.MAPIFolder)
     ''' <summary>
     ''' Rewritten by Test and again by deleteFolderSearch.
     ''' </summary>
-    Dim listFinalFolder As New Generic.List(Of Outlook.MAPIFolder)
+    Dim listFinalFolder As New Generic.List(Of Microsoft.Office.Interop.Outlook.MAPIFolder)
 
 #End Region
 
@@ -101,23 +101,23 @@ Friend Class AU7x6204
             ret = My.Component.PreInit.initAU(Resources)
             ' Each check returns on the first state that is not eReady, so later steps run
             ' only when all earlier ones passed.
-            If ret.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.eReady Then Return ret
+            If ret.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return ret
 
             ret = My.Component.PreInit.IsValidApplication()
-            If ret.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.eReady Then Return ret
+            If ret.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return ret
 
             ret = My.Component.PreInit.IsDialogBoxClosed()
-            If ret.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.eReady Then Return ret
+            If ret.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return ret
 
             ' These registry values are restored in TestComplete, both on the normal path and
             ' when its common tasks fail.
             My.Component.PreInit.SaveRegistryValues(userParameters)
 
             ret = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Paths)
-            If ret.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.eReady Then Return ret
+            If ret.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return ret
 
             ret = My.Component.PreInit.isCorrectAccount()
-            If ret.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.eReady Then Return ret
+            If ret.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return ret
 
             ' Restored by RestoreParamUser in TestComplete.
             My.Component.PreInit.SaveParamUser(userParameters)
@@ -125,7 +125,7 @@ Friend Class AU7x6204
             common.displayExplorer(OlDefaultFolders.olFolderInbox, OlWindowState.olMaximized)
 
             ret = My.Component.PreInit.FinalTasks()
-            If ret.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.eReady Then
+            If ret.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return ret
             End If
@@ -149,7 +149,7 @@ Friend Class AU7x6204
     End Function
 
     Public Overrides Function Init() As Plugin.Base.AssignedUnit.ReadyState
-        Dim folderToCopy As Outlook.MAPIFolder = Nothing
+        Dim folderToCopy As Microsoft.Office.Interop.Outlook.MAPIFolder = Nothing
 
         TraceHelp.DebutTrace(Me.GetType.ToString, "Init")
 
@@ -160,7 +160,7 @@ Friend Class AU7x6204
         Try
             Dim ret As Plugin.Base.AssignedUnit.ReadyState
             ret = My.Component.Init.CommonTasks
-            If ret.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.eReady Then
+            If ret.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "Init")
 
                 Return ret
@@ -202,13 +202,13 @@ Friend Class AU7x6204
     End Function
 
     Public Overrides Function InitComplete() As Plugin.Base.AssignedUnit.ReadyState
-        Dim folderNotes As outlook.MAPIFolder = Nothing
+        Dim folderNotes As Microsoft.Office.Interop.Outlook.MAPIFolder = Nothing
         TraceHelp.DebutTrace(Me.GetType.ToString, "InitComplete")
 
         Try
             Dim ret As Plugin.Base.AssignedUnit.ReadyState
             ret = My.Component.InitComplete.CommonTasks
-            If ret.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.eReady Then
+            If ret.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return ret
             End If
@@ -216,12 +216,12 @@ Friend Class AU7x6204
             ' of Init. TestComplete removes this view from the exercise folder found under the
             ' Inbox.
             jalralorManager.applyFolderView("JALRALOR", _
-                                       DirectCast(My.Component.ApplicationManager.Application.ActiveExplorer, Outlook._explorer).CurrentFolder, _
+                                       DirectCast(My.Component.ApplicationManager.Application.ActiveExplorer, Microsoft.Office.Interop.Outlook._explorer).CurrentFolder, _
                                        Tools.JalralorFolderManager.viewType.messageView, _
                                        Tools.JalralorFolderManager.sort.byReceivedDate, True)
 
 
-            Dim folders As Outlook.Folders = DirectCast(DirectCast(DirectCast(My.Component.ApplicationManager.Application, Outlook._Application).GetNamespace("MAPI"), Outlook._NameSpace).DefaultStore, Outlook._Store).GetSearchFolders
+            Dim folders As Microsoft.Office.Interop.Outlook.Folders = DirectCast(DirectCast(DirectCast(My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Outlook._Application).GetNamespace("MAPI"), Microsoft.Office.Interop.Outlook._NameSpace).DefaultStore, Microsoft.Office.Interop.Outlook._Store).GetSearchFolders
 
 
             ' Snapshot of the search folders that exist before the learner acts. Test and the
@@ -232,7 +232,7 @@ Friend Class AU7x6204
             Next
 
             ret = My.Component.InitComplete.FinalTasks()
-            If ret.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.eReady Then
+            If ret.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return ret
             End If
@@ -252,28 +252,28 @@ Friend Class AU7x6204
     End Function
 
     Public Overrides Function PreTest() As Plugin.Base.AssignedUnit.ReadyState
-        Dim folderNotes As Outlook.MAPIFolder = Nothing
+        Dim folderNotes As Microsoft.Office.Interop.Outlook.MAPIFolder = Nothing
 
         TraceHelp.DebutTrace(Me.GetType.ToString, "PreTest")
         Try
 
             Dim ret As Plugin.Base.AssignedUnit.ReadyState
             ret = My.Component.PreTest.CommonTasks()
-            If ret.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.eReady Then Return ret
+            If ret.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return ret
 
             ret = My.Component.PreTest.hasExplorer
-            If ret.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.eReady Then Return ret
+            If ret.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return ret
 
             My.Component.ApplicationManager.Activate(False)
 
             ret = My.Component.PreTest.hasCorrectExplorer(My.Component.ApplicationManager.Application.ActiveExplorer, OlItemType.olMailItem)
-            If ret.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.eReady Then Return ret
+            If ret.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return ret
 
             ret = My.Component.PreTest.hasStillAttachments
-            If ret.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.eReady Then Return ret
+            If ret.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return ret
 
             ret = My.Component.PreTest.FinalTasks()
-            If ret.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.eReady Then
+            If ret.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ret
             End If
@@ -294,8 +294,8 @@ Friend Class AU7x6204
     End Function
 
     Public Overrides Function Test(ByRef result As Plugin.Interfaces.AssignedUnit.Result) As Plugin.Base.AssignedUnit.ReadyState
-        Dim folderNotes As Outlook.MAPIFolder = Nothing
-        Dim oMailFolder As Outlook.MAPIFolder = Nothing
+        Dim folderNotes As Microsoft.Office.Interop.Outlook.MAPIFolder = Nothing
+        Dim oMailFolder As Microsoft.Office.Interop.Outlook.MAPIFolder = Nothing
         TraceHelp.DebutTrace(Me.GetType.ToString, "Test")
         ' Assigned before the Try, so the caller's reference is replaced even when scoring
         ' throws.
@@ -308,14 +308,14 @@ Friend Class AU7x6204
             If listFinalFolder.Count = 0 Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.eReady)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             ElseIf listFinalFolder.Exists(AddressOf findAttachments) = False Then
                 ' New search folders exist, but none holds only mails with attachments. That
                 ' gives score 0 and message B.
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.eReady)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             Else
                 ' One qualifying new folder is enough. Scoring is only 0 or 100.
                 result.Score = 100
@@ -337,21 +337,21 @@ Friend Class AU7x6204
 
         TraceHelp.FinTrace(Me.GetType.ToString, "Test")
 
-        Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.eReady)
+        Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As Plugin.Base.AssignedUnit.ReadyState
-        Dim folderNotes As Outlook.MAPIFolder = Nothing
-        Dim SearchFolders As Outlook.Folders = Nothing
+        Dim folderNotes As Microsoft.Office.Interop.Outlook.MAPIFolder = Nothing
+        Dim SearchFolders As Microsoft.Office.Interop.Outlook.Folders = Nothing
 
         TraceHelp.DebutTrace(Me.GetType.ToString, "TestComplete")
         Try
             Dim ret As Plugin.Base.AssignedUnit.ReadyState
             ret = My.Component.TestComplete.CommonTasks
-            If ret.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.eReady Then
+            If ret.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Registry values are restored on any failed common-task state except
                 ' eNotExecuted, before returning.
-                If ret.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.eNotExecuted Then
+                If ret.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     'restauration des clés du registre
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
 
@@ -361,7 +361,7 @@ Friend Class AU7x6204
 
             My.Component.TestComplete.RestoreParamUser(userParameters)
 
-            SearchFolders = DirectCast(DirectCast(DirectCast(My.Component.ApplicationManager.Application, Outlook._Application).GetNamespace("MAPI"), Outlook._NameSpace).DefaultStore, Outlook._Store).GetSearchFolders
+            SearchFolders = DirectCast(DirectCast(DirectCast(My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Outlook._Application).GetNamespace("MAPI"), Microsoft.Office.Interop.Outlook._NameSpace).DefaultStore, Microsoft.Office.Interop.Outlook._Store).GetSearchFolders
 
 
             ' Calls deleteFolderSearch once per search folder counted here. Each call rebuilds
@@ -400,13 +400,13 @@ Friend Class AU7x6204
     ''' taken in InitComplete. Returns an empty list when the learner created none. It leaves
     ''' currentFolder set to the last folder visited.
     ''' </summary>
-    Private Function getListOfNewFolder() As List(Of Outlook.MAPIFolder)
-        Dim SearchFolders As Outlook.Folders = Nothing
-        Dim newFolders As New List(Of Outlook.MAPIFolder)
+    Private Function getListOfNewFolder() As List(Of Microsoft.Office.Interop.Outlook.MAPIFolder)
+        Dim SearchFolders As Microsoft.Office.Interop.Outlook.Folders = Nothing
+        Dim newFolders As New List(Of Microsoft.Office.Interop.Outlook.MAPIFolder)
         TraceHelp.DebutTrace(Me.GetType.ToString, "getListOfNewFolder")
         Try
 
-            SearchFolders = DirectCast(DirectCast(DirectCast(My.Component.ApplicationManager.Application, Outlook._Application).GetNamespace("MAPI"), Outlook._NameSpace).DefaultStore, Outlook._Store).GetSearchFolders
+            SearchFolders = DirectCast(DirectCast(DirectCast(My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Outlook._Application).GetNamespace("MAPI"), Microsoft.Office.Interop.Outlook._NameSpace).DefaultStore, Microsoft.Office.Interop.Outlook._Store).GetSearchFolders
             For iCount1 As Integer = 1 To SearchFolders.Count
                 currentFolder = SearchFolders.Item(iCount1)
 
@@ -444,7 +444,7 @@ Friend Class AU7x6204
     ''' call. Matching is by EntryID, so two separate COM objects for the same folder still
     ''' count as equal.
     ''' </summary>
-    Private Function equalItem(ByVal item As Outlook.MAPIFolder) As Boolean
+    Private Function equalItem(ByVal item As Microsoft.Office.Interop.Outlook.MAPIFolder) As Boolean
         If item.EntryID = currentFolder.EntryID Then
 
             Return True
@@ -456,7 +456,7 @@ Friend Class AU7x6204
     ''' True when every mail item in the folder has an attachment. Items that are not MailItem
     ''' are skipped. The first mail without one ends the scan with False.
     ''' </summary>
-    Private Function findAttachments(ByVal Folder As Outlook.MAPIFolder) As Boolean
+    Private Function findAttachments(ByVal Folder As Microsoft.Office.Interop.Outlook.MAPIFolder) As Boolean
         Dim iCount As Integer = 0
         Dim oObject As Object = Nothing
 
@@ -467,8 +467,8 @@ Friend Class AU7x6204
             Return False
         End If
         For Each appointment As Object In Folder.Items
-            If TypeOf (appointment) Is Outlook.MailItem Then
-                Dim mailItem As Outlook.MailItem
+            If TypeOf (appointment) Is Microsoft.Office.Interop.Outlook.MailItem Then
+                Dim mailItem As Microsoft.Office.Interop.Outlook.MailItem
                 mailItem = DirectCast(appointment, MailItem)
                 ' A mail passes if its Attachments collection is non-empty or the
                 ' hasattachment property is True. AndAlso reads the property only when Count
@@ -491,10 +491,10 @@ Friend Class AU7x6204
     ''' there.
     ''' </summary>
     Private Sub deleteFolderSearch()
-        Dim SearchFolders As Outlook.Folders = Nothing
+        Dim SearchFolders As Microsoft.Office.Interop.Outlook.Folders = Nothing
         TraceHelp.DebutTrace(Me.GetType.ToString, "deleteFolderSearch")
         Try
-            SearchFolders = DirectCast(DirectCast(DirectCast(My.Component.ApplicationManager.Application, Outlook._Application).GetNamespace("MAPI"), Outlook._NameSpace).DefaultStore, Outlook._Store).GetSearchFolders
+            SearchFolders = DirectCast(DirectCast(DirectCast(My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Outlook._Application).GetNamespace("MAPI"), Microsoft.Office.Interop.Outlook._NameSpace).DefaultStore, Microsoft.Office.Interop.Outlook._Store).GetSearchFolders
             listFinalFolder = getListOfNewFolder()
 
             ' Walks from Count down to 1 because Delete removes the folder from this
@@ -503,7 +503,7 @@ Friend Class AU7x6204
 
                 ' Must be set before the Exists call below, since equalItem compares list
                 ' items with this field.
-                currentFolder = DirectCast(SearchFolders.Item(iCount1), Outlook.MAPIFolder)
+                currentFolder = DirectCast(SearchFolders.Item(iCount1), Microsoft.Office.Interop.Outlook.MAPIFolder)
 
                 If listFinalFolder.Exists(AddressOf equalItem) Then
                     currentFolder.Delete()

@@ -57,17 +57,17 @@ Class AU7x6205
             ' Each preparation step returns its ReadyState at once when it is not True, and the
             ' later steps are skipped.
             Dim readyState As AssignedUnit.ReadyState = My.Component.PreInit.initAU(Resources)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.True Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return readyState
             End If
 
             readyState = My.Component.PreInit.IsValidApplication()
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.True Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return readyState
             End If
 
             readyState = My.Component.PreInit.IsDialogBoxClosed()
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.True Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return readyState
             End If
 
@@ -76,11 +76,11 @@ Class AU7x6205
 
             'tache commune
             readyState = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Paths)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.True Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return readyState
             End If
             readyState = My.Component.PreInit.isCorrectAccount()
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.True Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return readyState
             End If
             ' Account type and connection mode are read only after isCorrectAccount succeeds. Test
@@ -95,7 +95,7 @@ Class AU7x6205
             commonTool.displayExplorer(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderInbox, Microsoft.Office.Interop.Outlook.OlWindowState.olMaximized)
             'tache finales 
             readyState = My.Component.PreInit.FinalTasks()
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.True Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return readyState
             End If
@@ -124,7 +124,7 @@ Class AU7x6205
         Try
 
             Dim readyState As AssignedUnit.ReadyState = My.Component.Init.CommonTasks()
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.True Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return readyState
             End If
@@ -158,14 +158,14 @@ Class AU7x6205
         Try
 
             Dim readyState As AssignedUnit.ReadyState = My.Component.InitComplete.CommonTasks()
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.True Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return readyState
             End If
 
             'tache finales 
             readyState = My.Component.InitComplete.FinalTasks()
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.True Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return readyState
             End If
@@ -190,12 +190,12 @@ Class AU7x6205
         Try
             'tache commune
             Dim readyState As AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks()
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.True Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return readyState
             End If
             'teste si outlook est toujours ouvert
             readyState = My.Component.PreTest.hasExplorer()
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.True Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return readyState
             End If
             ' Outlook is brought forward before the final pre-test tasks.
@@ -205,7 +205,7 @@ Class AU7x6205
             CType(pioResources, ResourceManager).DefaultStoreType = commonTool.getCurrentAccountType
             'tache finales 
             readyState = My.Component.PreTest.FinalTasks()
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.True Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
@@ -235,7 +235,7 @@ Class AU7x6205
             If CType(pioResources, ResourceManager).DefaultStoreType <> Tools.Common.enuAccountType.Exchange Or CType(pioResources, ResourceManager).ConnectionType = Tools.Common.enuConnectionType.OffLine Then
                 result.Score = 0
                 result.Message = pioResources.GetStringValue("Html_Response_A_NotExchangeConnected") 'outlook n'est pas connecte avec un serveur Exchange
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.True)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             ' Only the first name in the semicolon-separated list is used to find the account
             ' dialog.
@@ -245,7 +245,7 @@ Class AU7x6205
             If handleDialogBox.ToInt32 = 0 Then
                 result.Score = 0
                 result.Message = pioResources.GetStringValue("Html_Response_A") 'Merci d'ouvrir l'onglet Fichier à renseigner les informations concernant l'absence, dans l'encadré Information sur le compte
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.True)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             End If
             ' The three resource names are alternative labels for the same option, and one checked
@@ -254,7 +254,7 @@ Class AU7x6205
             If Not isCheckedButtonOutOfOffice(handleDialogBox, pioResources.GetStringValue("var_optionname")) And Not isCheckedButtonOutOfOffice(handleDialogBox, pioResources.GetStringValue("var_optionname1")) And Not isCheckedButtonOutOfOffice(handleDialogBox, pioResources.GetStringValue("var_optionname2")) Then
                 result.Score = 0
                 result.Message = pioResources.GetStringValue("Html_Response_B") 'Merci d'activer le Gestionnaire d'absence.
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.True)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Full marks are given only when the store is connected Exchange, the dialog is open
@@ -273,7 +273,7 @@ Class AU7x6205
             Throw exp
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "Test")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.True)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
     Public Overrides Function TestComplete() As AssignedUnit.ReadyState
         TraceHelp.DebutTrace(Me.GetType.ToString, "TestComplete")
@@ -282,10 +282,10 @@ Class AU7x6205
 
             'on test s'il y a eu une erreur lors de l'initialisation de la au ou du test
             Dim readyState As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks()
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.True Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On CloseWizard the registry is left untouched. For other failures it is
                 ' restored, but the user parameters are not.
-                If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.CloseWizard Then
+                If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     'enregistre valeurs registry
                     My.Component.TestComplete.RestoreRegistryValues(userParams)
                 End If

@@ -66,21 +66,21 @@ Friend Class AU7x6206
         Try
             Dim readyState As AssignedUnit.ReadyState
             readyState = My.Component.PreInit.initAU(Resources)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then Return readyState
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return readyState
 
             readyState = My.Component.PreInit.IsValidApplication()
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then Return readyState
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return readyState
 
             readyState = My.Component.PreInit.IsDialogBoxClosed()
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then Return readyState
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return readyState
 
             My.Component.PreInit.SaveRegistryValues(userParameters)
 
             readyState = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Paths)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then Return readyState
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return readyState
 
             readyState = My.Component.PreInit.isCorrectAccount()
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then Return readyState
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return readyState
 
             ' The connection mode is kept on the resource manager because HtmlQuery and Test
             ' read it from there instead of querying the account.
@@ -91,7 +91,7 @@ Friend Class AU7x6206
             commonHelper.displayExplorer(MsOutlook.OlDefaultFolders.olFolderInbox, MsOutlook.OlWindowState.olMaximized)
 
             readyState = My.Component.PreInit.FinalTasks()
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return readyState
             End If
@@ -142,7 +142,7 @@ Friend Class AU7x6206
 
             Dim readyState As AssignedUnit.ReadyState
             readyState = My.Component.Init.CommonTasks()
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return readyState
             End If
@@ -239,7 +239,7 @@ Friend Class AU7x6206
 
             Dim readyState As AssignedUnit.ReadyState
             readyState = My.Component.InitComplete.CommonTasks()
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return readyState
             End If
@@ -268,7 +268,7 @@ Friend Class AU7x6206
 
             'Finaltasks
             readyState = My.Component.InitComplete.FinalTasks()
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return readyState
             End If
@@ -316,10 +316,10 @@ Friend Class AU7x6206
 
             Dim readyState As AssignedUnit.ReadyState
             readyState = My.Component.PreTest.CommonTasks()
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then Return readyState
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return readyState
 
             readyState = My.Component.PreTest.hasExplorer()
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then Return readyState
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return readyState
 
             ''activate the application
             My.Component.ApplicationManager.Activate(False)
@@ -328,14 +328,14 @@ Friend Class AU7x6206
             ' Stops before the test if the target folder under the Inbox can no longer be
             ' found by name.
             readyState = My.Component.PreTest.FolderExists(folder)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then Return readyState
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return readyState
 
             'load account connection mode
             CType(pioResources, ResourceManager).ConnectionType = commonHelper.getAccountConnectionMode()
 
             'Finaltasks
             readyState = My.Component.PreTest.FinalTasks()
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
@@ -379,7 +379,7 @@ Friend Class AU7x6206
             If CType(pioResources, ResourceManager).ConnectionType = Tools.Common.enuConnectionType.OffLine Then
                 result.Score = 0
                 result.Message = pioResources.GetStringValue("Html_Response_A_NotConnection")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Success)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             Else
                 jalralorRulesList = getListJALRALORRules(My.Component.ApplicationManager.Application.GetNamespace("MAPI").DefaultStore.GetRules)
                 ' Scoring is all or nothing: no matching rule gives 0, and one or more gives
@@ -387,7 +387,7 @@ Friend Class AU7x6206
                 If jalralorRulesList.Count = 0 Then
                     result.Score = 0
                     result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
-                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Success)
+                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
             End If
 
@@ -406,7 +406,7 @@ Friend Class AU7x6206
         End Try
 
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Success)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
 #End Region
@@ -436,8 +436,8 @@ Friend Class AU7x6206
             Dim readyState As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks()
             ' When CommonTasks does not succeed, rules and folders are left in place. Registry
             ' values are still restored unless the state is Failure.
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
-                If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Failure Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
                 Return readyState

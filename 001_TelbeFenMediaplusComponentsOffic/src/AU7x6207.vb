@@ -73,21 +73,21 @@ Friend Class AU7x6207
             Dim ret As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
 
             ' Initialisation de l'AU
-            ret = My.Component.PreInit.initAU(Resources) : If ret.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.isOK Then Return ret
+            ret = My.Component.PreInit.initAU(Resources) : If ret.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return ret
 
             ' Vérify if application is correctly installed 
-            ret = My.Component.PreInit.IsValidApplication() : If ret.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.isOK Then Return ret
+            ret = My.Component.PreInit.IsValidApplication() : If ret.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return ret
 
             ' Vérifie si la bote de dialogue de binvenue est fermée
-            ret = My.Component.PreInit.IsDialogBoxClosed() : If ret.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.isOK Then Return ret
+            ret = My.Component.PreInit.IsDialogBoxClosed() : If ret.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return ret
 
             ' Save Register values
             My.Component.PreInit.SaveRegistryValues(userParams)
 
             ' Tâches récurrentes...
-            ret = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Paths) : If ret.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.isOK Then Return ret
+            ret = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Paths) : If ret.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return ret
 
-            ret = My.Component.PreInit.isCorrectAccount() : If ret.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.isOK Then Return ret
+            ret = My.Component.PreInit.isCorrectAccount() : If ret.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return ret
             ' Stored so that HtmlQuery and Test can choose the not-connected text.
             DirectCast(Me.pioResources, ResourceManager).ConnectionType = commonTools.getAccountConnectionMode()
 
@@ -98,7 +98,7 @@ Friend Class AU7x6207
             commonTools.displayExplorer(OutlookInterop.OlDefaultFolders.olFolderInbox, OutlookInterop.OlWindowState.olMaximized)
 
             ' Tâches finales....
-            ret = My.Component.PreInit.FinalTasks : If ret.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.isOK Then
+            ret = My.Component.PreInit.FinalTasks : If ret.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return ret
             End If
@@ -126,7 +126,7 @@ Friend Class AU7x6207
             Dim ret As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
 
             ' Tâches recurrentes...  
-            ret = My.Component.Init.CommonTasks : If ret.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.isOK Then
+            ret = My.Component.Init.CommonTasks : If ret.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "Init")
                 Return ret
             End If
@@ -191,7 +191,7 @@ Friend Class AU7x6207
             Dim ret As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
 
             ' Tâches recurrentes... 
-            ret = My.Component.InitComplete.CommonTasks : If ret.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.isOK Then
+            ret = My.Component.InitComplete.CommonTasks : If ret.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "InitComplete")
                 Return ret
             End If
@@ -214,7 +214,7 @@ Friend Class AU7x6207
             End If
 
             ' Tâches finales....
-            ret = My.Component.InitComplete.FinalTasks : If ret.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.isOK Then
+            ret = My.Component.InitComplete.FinalTasks : If ret.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "InitComplete")
                 Return ret
             End If
@@ -240,10 +240,10 @@ Friend Class AU7x6207
             Dim ret As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
 
             ' Tâches recurrentes... 
-            ret = My.Component.PreTest.CommonTasks : If ret.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.isOK Then Return ret
+            ret = My.Component.PreTest.CommonTasks : If ret.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return ret
 
             ' S'assure que l'explorer soit affiché
-            ret = My.Component.PreTest.hasExplorer : If ret.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.isOK Then Return ret
+            ret = My.Component.PreTest.hasExplorer : If ret.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return ret
             My.Component.ApplicationManager.Activate(False)
             ' Refreshes the stored mode, because Test and HtmlQuery read this stored value
             ' instead of querying the account again.
@@ -251,15 +251,15 @@ Friend Class AU7x6207
 
             ' Verification de la présence du dossier dans la boite de reception
             folder = commonTools.getFolderByName(My.Component.ApplicationManager.Application.GetNamespace("MAPI").GetDefaultFolder(OutlookInterop.OlDefaultFolders.olFolderInbox), My.Component.Resources.AuResources.GetStringValue("var_folder_name"))
-            ret = My.Component.PreTest.FolderExists(folder) : If ret.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.isOK Then Return ret
+            ret = My.Component.PreTest.FolderExists(folder) : If ret.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return ret
 
             If DirectCast(Me.pioResources, ResourceManager).ConnectionType = Tools.Common.enuConnectionType.OnLine Then
                 ' Verification de la présence de la règle dans la boite de reception
-                ret = My.Component.PreTest.hasRule(getJALRALORRule("JALRALOR")) : If ret.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.isOK Then Return ret
+                ret = My.Component.PreTest.hasRule(getJALRALORRule("JALRALOR")) : If ret.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return ret
             End If
 
             ' Tâches finales....
-            ret = My.Component.PreTest.FinalTasks : If ret.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.isOK Then
+            ret = My.Component.PreTest.FinalTasks : If ret.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return ret
             End If
@@ -286,7 +286,7 @@ Friend Class AU7x6207
             If DirectCast(Me.pioResources, ResourceManager).ConnectionType = Tools.Common.enuConnectionType.OffLine Then
                 result.Score = 0
                 result.Message = Me.pioResources.GetStringValue("Html_Response_A_NotConnection")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.isOK)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Le test échoue si la règle est toujours active
@@ -296,7 +296,7 @@ Friend Class AU7x6207
             If rule.Enabled Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.isOK)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' C'est gagné
@@ -313,7 +313,7 @@ Friend Class AU7x6207
             Throw nex
         End Try
         TraceHelp.FinTrace(Me.GetType().ToString, "Test")
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.isOK)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
@@ -327,8 +327,8 @@ Friend Class AU7x6207
             ' On waitUser it returns without touching the registry. Any other state that is
             ' not isOK restores the saved registry values before returning, because the
             ' cleanup below is skipped.
-            If ret.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.isOK Then
-                If ret.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.waitUser Then
+            If ret.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If ret.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     My.Component.TestComplete.RestoreRegistryValues(userParams)
                 End If
                 Return ret

@@ -87,27 +87,27 @@ Friend Class AU7x6208
 
             'Initialize AU
             Status = My.Component.PreInit.initAU(Resources)
-            If Status.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return Status
+            If Status.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return Status
 
             'Verifie si c'est la bonne application
             Status = My.Component.PreInit.IsValidApplication()
-            If Status.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return Status
+            If Status.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return Status
 
             'Verify Dialogbox closed 
             Status = My.Component.PreInit.IsDialogBoxClosed()
-            If Status.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return Status
+            If Status.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return Status
 
             ' Registry values are saved before CommonTasks and the account check, and
             ' RestoreRegistryValues in TestComplete puts them back.
             My.Component.PreInit.SaveRegistryValues(userParams)
 
             Status = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Paths)
-            If Status.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return Status
+            If Status.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return Status
 
             'On verifie que l'utilisateur à le compte Jalralor d'installé. Au contraire, 
             'il faut faire fermer l'UA
             Status = My.Component.PreInit.isCorrectAccount()
-            If Status.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return Status
+            If Status.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return Status
 
             'User params handle
             My.Component.PreInit.SaveParamUser(userParams)
@@ -118,7 +118,7 @@ Friend Class AU7x6208
                                    Microsoft.Office.Interop.Outlook.OlWindowState.olMaximized)
 
             Status = My.Component.PreInit.FinalTasks()
-            If Status.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Status.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), methodNameWithoutParameters)
                 Return Status
             End If
@@ -165,7 +165,7 @@ Friend Class AU7x6208
         Try
 
             Dim Status As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.Init.CommonTasks()
-            If Status.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Status.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), methodNameWithoutParameters)
                 Return Status
             End If
@@ -214,7 +214,7 @@ Friend Class AU7x6208
 
         Try
             Dim Status As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.InitComplete.CommonTasks()
-            If Status.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Status.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), methodNameWithoutParameters)
                 Return Status
             End If
@@ -246,7 +246,7 @@ Friend Class AU7x6208
             Status = My.Component.InitComplete.FinalTasks()
 
 
-            If Status.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Status.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), methodNameWithoutParameters)
                 Return Status
             End If
@@ -292,12 +292,12 @@ Friend Class AU7x6208
         Try
 
             Dim Status As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks()
-            If Status.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Status.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return Status
             End If
 
             Status = My.Component.PreTest.hasExplorer()
-            If Status.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Status.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return Status
             End If
 
@@ -312,7 +312,7 @@ Friend Class AU7x6208
             Status = My.Component.PreTest.isObjectOpened(item)
 
             'Tester l'état ouvert ou fermé
-            If Status.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Status.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return Status
             End If
 
@@ -322,7 +322,7 @@ Friend Class AU7x6208
 
             Status = My.Component.PreTest.FinalTasks()
 
-            If Status.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Status.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), methodNameWithoutParameters)
                 Return Status
             End If
@@ -373,7 +373,7 @@ Friend Class AU7x6208
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
                 'traitements en fonction du status de la classe
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             result.Score = 100
@@ -396,7 +396,7 @@ Friend Class AU7x6208
 
         TraceHelp.FinTrace(Me.GetType().ToString(), methodNameWithoutParameters)
         'Traitements de bouton suivant 
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
 
@@ -415,7 +415,7 @@ Friend Class AU7x6208
             Dim Status As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks()
             ' On a status that is not Ready, the registry is still restored unless the status
             ' is KO, and the phase ends without touching the draft.
-            If Status.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Status.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Rétablir certained valeurs dans la base de registre
                 If Status.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.KO Then _
                     My.Component.TestComplete.RestoreRegistryValues(userParams)

@@ -12,7 +12,7 @@ Friend Class AU7x6209
     ''' </summary>
     Dim userParameters As New UserParameters()
     Dim jalralorManager As New JalralorFolderManager
-    Dim common As New Common
+    Dim common As New Tools.Common
     Dim dialogBox As New DialogBox
     ''' <summary>
     ''' Stays empty until InitComplete saves the draft.
@@ -66,23 +66,23 @@ Friend Class AU7x6209
             ' Each check returns its non-Ready state at once, so later steps, including the
             ' settings changes, run only after every earlier check passed.
             result = My.Component.PreInit.initAU(Me.Resources)
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then Return result
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then Return result
 
             result = My.Component.PreInit.IsValidApplication()
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then Return result
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then Return result
 
             result = My.Component.PreInit.IsDialogBoxClosed()
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then Return result
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then Return result
 
             'Lecture et sauegarde des valeurs de registre 
             My.Component.PreInit.SaveRegistryValues(userParameters)
 
             result = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Paths)
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then Return result
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then Return result
 
             'Choix du bon compte
             result = My.Component.PreInit.isCorrectAccount()
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then Return result
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then Return result
 
             'Modification des paramètres de l'utilisateur
             My.Component.PreInit.SaveParamUser(userParameters)
@@ -90,7 +90,7 @@ Friend Class AU7x6209
             common.displayExplorer(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderInbox, Microsoft.Office.Interop.Outlook.OlWindowState.olMaximized)
 
             result = My.Component.PreInit.FinalTasks()
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return result
             End If
@@ -120,7 +120,7 @@ Friend Class AU7x6209
         Dim folderInfosScreenShot As Client.Plugin.Base.Component.FolderInfos
         Try
             Dim result As ReadyState = My.Component.Init.CommonTasks()
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return result
             End If
@@ -158,7 +158,7 @@ Friend Class AU7x6209
         TraceHelp.DebutTrace(Me.GetType.ToString, "InitComplete")
         Try
             Dim result As ReadyState = My.Component.InitComplete.CommonTasks()
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return result
             End If
@@ -200,7 +200,7 @@ Friend Class AU7x6209
 
             result = My.Component.InitComplete.FinalTasks()
 
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return result
             End If
@@ -229,12 +229,12 @@ Friend Class AU7x6209
         Try
             Dim result As ReadyState
             result = My.Component.PreTest.CommonTasks()
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return result
             End If
 
             result = My.Component.PreTest.hasExplorer()
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return result
             End If
 
@@ -247,7 +247,7 @@ Friend Class AU7x6209
             ' If the tagged draft is not open, PreTest returns that state before touching its
             ' inspector.
             result = My.Component.PreTest.isObjectOpened(mailReply)
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return result
             End If
 
@@ -256,7 +256,7 @@ Friend Class AU7x6209
             mailReply.GetInspector.WindowState = Microsoft.Office.Interop.Outlook.OlWindowState.olMaximized
 
             result = My.Component.PreTest.FinalTasks()
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
@@ -297,14 +297,14 @@ Friend Class AU7x6209
                 'Html_Response_A 
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             If mailReply.OriginatorDeliveryReportRequested Then
                 'HtmlResponse_B 
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' Full marks only when a read receipt is requested and no delivery report is
@@ -326,7 +326,7 @@ Friend Class AU7x6209
             mailReply = Nothing
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "Test")
-        Return New ReadyState(ReadyState.EnuReadyState.Ready)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
     End Function
 
 
@@ -337,10 +337,10 @@ Friend Class AU7x6209
 
         Try
             Dim result As ReadyState = My.Component.TestComplete.CommonTasks()
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' On Cancel the saved registry values are not restored. On any other non-Ready
                 ' state they are restored before returning.
-                If result.ReadyState <> ReadyState.EnuReadyState.Cancel Then
+                If result.ReadyState <> ReadyState.EnuReadyState.Ko Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
                 Return result

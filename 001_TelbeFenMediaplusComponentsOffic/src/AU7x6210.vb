@@ -75,23 +75,23 @@ Friend Class AU7x6210
             tmpReadyState = My.Component.PreInit.initAU(Resources)
             ' Each check returns its non-OK state at once, so later steps can rely on every
             ' earlier check having passed.
-            If tmpReadyState.ReadyState <> AU.ReadyState.EnuReadyState.enuOK Then Return tmpReadyState
+            If tmpReadyState.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then Return tmpReadyState
 
             tmpReadyState = My.Component.PreInit.IsValidApplication
-            If tmpReadyState.ReadyState <> AU.ReadyState.EnuReadyState.enuOK Then Return tmpReadyState
+            If tmpReadyState.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then Return tmpReadyState
 
             tmpReadyState = My.Component.PreInit.IsDialogBoxClosed
-            If tmpReadyState.ReadyState <> AU.ReadyState.EnuReadyState.enuOK Then Return tmpReadyState
+            If tmpReadyState.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then Return tmpReadyState
 
 
             ' Registry values are saved here and restored in TestComplete, so this call must
             ' stay ahead of any step that changes them.
             My.Component.PreInit.SaveRegistryValues(userParameters)
             tmpReadyState = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Paths)
-            If tmpReadyState.ReadyState <> AU.ReadyState.EnuReadyState.enuOK Then Return tmpReadyState
+            If tmpReadyState.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then Return tmpReadyState
 
             tmpReadyState = My.Component.PreInit.isCorrectAccount
-            If tmpReadyState.ReadyState <> AU.ReadyState.EnuReadyState.enuOK Then Return tmpReadyState
+            If tmpReadyState.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then Return tmpReadyState
 
             ' Paired with RestoreParamUser in TestComplete; both use the same userParameters
             ' instance.
@@ -101,7 +101,7 @@ Friend Class AU7x6210
 
 
             tmpReadyState = My.Component.PreInit.FinalTasks
-            If tmpReadyState.ReadyState <> AU.ReadyState.EnuReadyState.enuOK Then
+            If tmpReadyState.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return tmpReadyState
             End If
@@ -145,7 +145,7 @@ Friend Class AU7x6210
 
             '----------------- taches spécifiques à l'AU -----------------
             tmpReadyState = My.Component.Init.CommonTasks
-            If tmpReadyState.ReadyState <> AU.ReadyState.EnuReadyState.enuOK Then
+            If tmpReadyState.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return tmpReadyState
             End If
@@ -204,7 +204,7 @@ Friend Class AU7x6210
 
             '----------------- taches spécifiques à l'AU -----------------
             tmpReadyState = My.Component.InitComplete.CommonTasks
-            If tmpReadyState.ReadyState <> AU.ReadyState.EnuReadyState.enuOK Then
+            If tmpReadyState.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return tmpReadyState
             End If
@@ -220,7 +220,7 @@ Friend Class AU7x6210
             commonTools.emptyTheFolder(Paths.Workingfolder)
 
             tmpReadyState = My.Component.InitComplete.FinalTasks
-            If tmpReadyState.ReadyState <> AU.ReadyState.EnuReadyState.enuOK Then
+            If tmpReadyState.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return tmpReadyState
             End If
@@ -257,37 +257,37 @@ Friend Class AU7x6210
 
             '----------------- taches spécifiques à l'AU -----------------
             tmpReadyState = My.Component.PreTest.CommonTasks
-            If tmpReadyState.ReadyState <> AU.ReadyState.EnuReadyState.enuOK Then Return tmpReadyState
+            If tmpReadyState.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then Return tmpReadyState
 
             tmpReadyState = My.Component.PreTest.hasExplorer
-            If tmpReadyState.ReadyState <> AU.ReadyState.EnuReadyState.enuOK Then Return tmpReadyState
+            If tmpReadyState.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then Return tmpReadyState
 
             ' The explorer is activated before hasCorrectExplorer reads ActiveExplorer.
             My.Component.ApplicationManager.Activate(False)
 
             tmpReadyState = My.Component.PreTest.hasCorrectExplorer(My.Component.ApplicationManager.Application.ActiveExplorer(), Microsoft.Office.Interop.Outlook.OlItemType.olMailItem)
-            If tmpReadyState.ReadyState <> AU.ReadyState.EnuReadyState.enuOK Then Return tmpReadyState
+            If tmpReadyState.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then Return tmpReadyState
 
             ' Existence, active folder, item count and the tagged item are all checked here,
             ' so Test can read the folder and the "mail-4" item without repeating these
             ' checks.
             _jalralorFolder = jalralorManager.getJalralorExerciseFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderInbox)
             tmpReadyState = My.Component.PreTest.FolderExists(_jalralorFolder)
-            If tmpReadyState.ReadyState <> AU.ReadyState.EnuReadyState.enuOK Then Return tmpReadyState
+            If tmpReadyState.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then Return tmpReadyState
 
             tmpReadyState = My.Component.PreTest.isFolderActive(_jalralorFolder)
-            If tmpReadyState.ReadyState <> AU.ReadyState.EnuReadyState.enuOK Then Return tmpReadyState
+            If tmpReadyState.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then Return tmpReadyState
 
 
             tmpReadyState = My.Component.PreTest.isJalralorFolderNumberItemsCorrect(_jalralorFolder)
-            If tmpReadyState.ReadyState <> AU.ReadyState.EnuReadyState.enuOK Then Return tmpReadyState
+            If tmpReadyState.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then Return tmpReadyState
 
             ' This tag must match the one Test reads with getObjectTaggedFromFolder.
             tmpReadyState = My.Component.PreTest.hasCorrectItemInFolder("mail-4", _jalralorFolder, True)
-            If tmpReadyState.ReadyState <> AU.ReadyState.EnuReadyState.enuOK Then Return tmpReadyState
+            If tmpReadyState.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then Return tmpReadyState
 
             tmpReadyState = My.Component.PreTest.FinalTasks
-            If tmpReadyState.ReadyState <> AU.ReadyState.EnuReadyState.enuOK Then
+            If tmpReadyState.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return tmpReadyState
             End If
@@ -341,7 +341,7 @@ Friend Class AU7x6210
                 'mark score as 0 and return
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
-                Return New Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.enuOK)
+                Return New Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
 
@@ -349,7 +349,7 @@ Friend Class AU7x6210
             If objLocalMsg.TaskStartDate <> TmpStartDate Or objLocalMsg.TaskDueDate <> TmpStartDate Then
                 result.Score = 0 'Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
-                Return New Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.enuOK)
+                Return New Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' The score is either 0 or 100. No partial credit is given.
@@ -375,7 +375,7 @@ Friend Class AU7x6210
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString, "Test")
-        Return New Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.enuOK)
+        Return New Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 #End Region
@@ -395,8 +395,8 @@ Friend Class AU7x6210
             ' If CommonTasks is not OK, registry values are restored unless the state is
             ' enuKO. On either path the method returns before the user parameters and the view
             ' are restored.
-            If tmpReadyState.ReadyState <> AU.ReadyState.EnuReadyState.enuOK Then
-                If tmpReadyState.ReadyState <> AU.ReadyState.EnuReadyState.enuKO Then
+            If tmpReadyState.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then
+                If tmpReadyState.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
 

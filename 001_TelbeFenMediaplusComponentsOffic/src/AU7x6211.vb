@@ -68,21 +68,21 @@ Friend Class AU7x6211
             ' Opérations communes 
             '-----------------------
             Dim state = My.Component.PreInit.initAU(Resources)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.NoError Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return state
             End If
             '-----------------------
             ' Vérifie que Outlook est ouvert
             '-----------------------
             state = My.Component.PreInit.IsValidApplication()
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.NoError Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return state
             End If
             '-----------------------
             ' Vérifie qu'aucune boite de dialogue n'est ouverte
             '-----------------------
             state = My.Component.PreInit.IsDialogBoxClosed
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.NoError Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return state
             End If
             '-----------------------
@@ -93,14 +93,14 @@ Friend Class AU7x6211
             '  Opérations sur les processus
             '-----------------------
             state = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Paths)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.NoError Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return state
             End If
             '-----------------------
             '  Vérifie que le profil est correct 
             '-----------------------
             state = My.Component.PreInit.isCorrectAccount()
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.NoError Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return state
             End If
             '-----------------------
@@ -117,7 +117,7 @@ Friend Class AU7x6211
             ' Opérations à effectuer à la fin du preinit (Ne pas modifier)
             '-----------------------
             state = My.Component.PreInit.FinalTasks()
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.NoError Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return state
             End If
@@ -162,7 +162,7 @@ Friend Class AU7x6211
         Dim cmpFolderInfos As TelbeFen.Mediaplus.Client.Plugin.Base.Component.FolderInfos
         Try
             Dim state = My.Component.Init.CommonTasks()
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.NoError Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return state
             End If
@@ -217,7 +217,7 @@ Friend Class AU7x6211
 
         Try
             Dim state = My.Component.InitComplete.CommonTasks()
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.NoError Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return state
             End If
@@ -231,7 +231,7 @@ Friend Class AU7x6211
             ' Opérations à effectuer a la fin de la phase initcomplete
             '----------------------------------------------------------------
             state = My.Component.InitComplete.FinalTasks()
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.NoError Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return state
             End If
@@ -264,7 +264,7 @@ Friend Class AU7x6211
         TraceHelp.DebutTrace(Me.GetType.ToString, "PreTest")
         Try
             Dim state = My.Component.PreTest.CommonTasks()
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.NoError Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return state
             End If
 
@@ -272,7 +272,7 @@ Friend Class AU7x6211
             ' Vérifie qu'un explorateur Outlook est ouvert
             '-----------------------
             state = My.Component.PreTest.hasExplorer()
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.NoError Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return state
             End If
 
@@ -283,14 +283,14 @@ Friend Class AU7x6211
             '-----------------------
 
             state = My.Component.PreTest.isValidSignature()
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.NoError Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return state
             End If
             '-----------------------
             ' Opérations à effectuer à la fin du pretest (Ne pas modifier)
             '-----------------------
             state = My.Component.PreTest.FinalTasks()
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.NoError Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
@@ -354,7 +354,7 @@ Friend Class AU7x6211
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
                 ' A missing folder is a wrong answer, not a failure, so the phase still reports
                 ' NoError with score 0.
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.NoError)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             Else
                 result.Score = 100
                 result.Message = My.Component.Resources.AuResources.HtmlWellDone
@@ -372,7 +372,7 @@ Friend Class AU7x6211
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString, "Test")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.NoError)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     ''' <summary>
@@ -382,9 +382,9 @@ Friend Class AU7x6211
         TraceHelp.DebutTrace(Me.GetType.ToString, "TestComplete")
         Try
             Dim state = My.Component.TestComplete.CommonTasks()
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.NoError Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Si erreur sévère, ne pas restaurer les valeurs de registry.
-                If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.SevereError Then
+                If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
                 Return state

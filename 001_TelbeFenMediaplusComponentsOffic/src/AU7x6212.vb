@@ -67,12 +67,12 @@ Friend Class AU7x6212 : Inherits AssignedUnitModel
         Try
             Dim result As ReadyState
             result = My.Component.PreInit.initAU(Me.Resources)
-            If result.ReadyState <> ReadyState.EnuReadyState.IsReady Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return result
             End If
 
             result = My.Component.PreInit.IsValidApplication()
-            If result.ReadyState <> ReadyState.EnuReadyState.IsReady Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return result
             End If
 
@@ -80,7 +80,7 @@ Friend Class AU7x6212 : Inherits AssignedUnitModel
             commonTools.emptyTheFolder(Me.Paths.Workingfolder)
 
             result = My.Component.PreInit.IsDialogBoxClosed()
-            If result.ReadyState <> ReadyState.EnuReadyState.IsReady Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return result
             End If
 
@@ -88,12 +88,12 @@ Friend Class AU7x6212 : Inherits AssignedUnitModel
             My.Component.PreInit.SaveRegistryValues(userParameters)
 
             result = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Me.Paths)
-            If result.ReadyState <> ReadyState.EnuReadyState.IsReady Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return result
             End If
 
             result = My.Component.PreInit.isCorrectAccount()
-            If result.ReadyState <> ReadyState.EnuReadyState.IsReady Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return result
             End If
 
@@ -107,7 +107,7 @@ Friend Class AU7x6212 : Inherits AssignedUnitModel
             commonTools.displayExplorer(Outl.OlDefaultFolders.olFolderInbox, Outl.OlWindowState.olMaximized)
 
             result = My.Component.PreInit.FinalTasks()
-            If result.ReadyState <> ReadyState.EnuReadyState.IsReady Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return result
             End If
@@ -141,7 +141,7 @@ Friend Class AU7x6212 : Inherits AssignedUnitModel
             Try
 
                 result = My.Component.Init.CommonTasks()
-                If result.ReadyState <> ReadyState.EnuReadyState.IsReady Then
+                If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                     TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
                     Return result
                 End If
@@ -188,7 +188,7 @@ Friend Class AU7x6212 : Inherits AssignedUnitModel
         Try
             Dim result As ReadyState
             result = My.Component.InitComplete.CommonTasks()
-            If result.ReadyState <> ReadyState.EnuReadyState.IsReady Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return result
             End If
@@ -246,7 +246,7 @@ Friend Class AU7x6212 : Inherits AssignedUnitModel
             ' -- Final tasks --
 
             result = My.Component.InitComplete.FinalTasks()
-            If result.ReadyState <> ReadyState.EnuReadyState.IsReady Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return result
             End If
@@ -275,12 +275,12 @@ Friend Class AU7x6212 : Inherits AssignedUnitModel
             Dim result As ReadyState
 
             result = My.Component.PreTest.CommonTasks()
-            If result.ReadyState <> ReadyState.EnuReadyState.IsReady Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return result
             End If
 
             result = My.Component.PreTest.hasExplorer()
-            If result.ReadyState <> ReadyState.EnuReadyState.IsReady Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return result
             End If
 
@@ -288,7 +288,7 @@ Friend Class AU7x6212 : Inherits AssignedUnitModel
             My.Component.ApplicationManager.Activate(False)
 
             result = My.Component.PreTest.FinalTasks()
-            If result.ReadyState <> ReadyState.EnuReadyState.IsReady Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return result
             End If
@@ -331,14 +331,14 @@ Friend Class AU7x6212 : Inherits AssignedUnitModel
             If Not File.Exists(templateFullName) Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
-                Return New ReadyState(ReadyState.EnuReadyState.IsReady)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             'Verification du contenu du template
             If Not isCorrectTemplate(templateFullName) Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
-                Return New ReadyState(ReadyState.EnuReadyState.IsReady)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
 
@@ -346,14 +346,14 @@ Friend Class AU7x6212 : Inherits AssignedUnitModel
             If Not isMailClosed() Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
-                Return New ReadyState(ReadyState.EnuReadyState.IsReady)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             'Verification du mail basé sur le template
             If Not isMailFromTemplate() Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_D")
-                Return New ReadyState(ReadyState.EnuReadyState.IsReady)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' Resultat final
@@ -373,7 +373,7 @@ Friend Class AU7x6212 : Inherits AssignedUnitModel
         TraceHelp.FinTrace(Me.GetType().ToString(), "Test")
 
         ' -- Final tasks --
-        Return New ReadyState(ReadyState.EnuReadyState.IsReady)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As ReadyState
@@ -392,9 +392,9 @@ Friend Class AU7x6212 : Inherits AssignedUnitModel
             ' If the common tasks fail, the saved registry values are still restored unless the
             ' state is CloseOnEntering. On that path the user parameters and the Namespaces value
             ' are not restored.
-            If result.ReadyState <> ReadyState.EnuReadyState.IsReady Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
 
-                If result.ReadyState <> ReadyState.EnuReadyState.CloseOnEntering Then
+                If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
                 Return result

@@ -69,26 +69,26 @@ Friend Class AU7x6214
             myReadyState = My.Component.PreInit.initAU(Resources)
             ' Each check hands back its own non-Ready state directly, so the caller sees which
             ' check failed.
-            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return myReadyState
+            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return myReadyState
 
             ' Vérification Outlook
             myReadyState = My.Component.PreInit.IsValidApplication()
-            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return myReadyState
+            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return myReadyState
 
             ' Si une Dialog Box est déjà ouverte, on indique de la fermer
             myReadyState = My.Component.PreInit.IsDialogBoxClosed()
-            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return myReadyState
+            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return myReadyState
 
             ' sauvegarder les clés de Registre
             My.Component.PreInit.SaveRegistryValues(userParameters)
 
             ' tâches récurrentes
             myReadyState = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Paths)
-            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return myReadyState
+            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return myReadyState
 
             ' Vérification du compte
             myReadyState = My.Component.PreInit.isCorrectAccount()
-            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return myReadyState
+            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return myReadyState
 
             ' The user parameters are saved only once the account check has passed, and before
             ' the Inbox is displayed.
@@ -99,7 +99,7 @@ Friend Class AU7x6214
 
             ' tâches récurrentes
             myReadyState = My.Component.PreInit.FinalTasks()
-            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
 
                 Return myReadyState
@@ -145,7 +145,7 @@ Friend Class AU7x6214
         Try
             ' tâches récurrentes
             Dim myReadyState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.Init.CommonTasks()
-            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Init")
 
                 Return myReadyState
@@ -199,14 +199,14 @@ Friend Class AU7x6214
 
         Try
             Dim myReadyState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.InitComplete.CommonTasks()
-            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
 
                 Return myReadyState
             End If
 
             myReadyState = My.Component.InitComplete.FinalTasks()
-            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
 
                 Return myReadyState
@@ -248,17 +248,17 @@ Friend Class AU7x6214
         Try
             ' tâches récurrentes
             Dim myReadyState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks()
-            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return myReadyState
+            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return myReadyState
 
             ' The test needs an open Outlook explorer window, and without one this phase stops
             ' with the returned state.
             myReadyState = My.Component.PreTest.hasExplorer()
-            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return myReadyState
+            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return myReadyState
 
             My.Component.ApplicationManager.Activate(False)
 
             myReadyState = My.Component.PreTest.FinalTasks()
-            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 
                 Return myReadyState
@@ -319,7 +319,7 @@ Friend Class AU7x6214
             If lHwndGCVParent.ToInt32 = 0 Or lHwndEcritureParent.ToInt32 = 0 Then
                 result.Score = 0        ' test not successful : no rating will be recorded
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' The score is only ever 100 or 0, with no partial credit.
@@ -347,7 +347,7 @@ Friend Class AU7x6214
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test")
 
         ' Reached only after a score of 100; a score of 0 returns earlier.
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     ''' <summary>
@@ -358,9 +358,9 @@ Friend Class AU7x6214
 
         Try
             Dim myReadyState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks()
-            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Faire cette liste, en se mettant du côté de la reproductibilité de l'environnement et non le la nécessité de la donnée
-                If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.FatalError Then
+                If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     ' On any non-fatal failure only the registry values are restored here, and
                     ' the user parameters saved in PreInit are left as they are.
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)

@@ -98,19 +98,19 @@ Friend Class AU7x6215
             Dim state As ReadyState = My.Component.PreInit.initAU(Resources)
             ' A step that is not ready stops the phase at once, and that state is returned to the
             ' caller unchanged.
-            If (state.ReadyState <> ReadyState.EnuReadyState.ReadyOK) Then Return state
+            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then Return state
 
             '///////////////////////////////////////////////////////////
             ' 2- on doit tester si un dialogue modal est visible à l'écran
             ' le cas échéant, un erreur est déclanchée
             '///////////////////////////////////////////////////////////
             state = My.Component.PreInit.IsValidApplication()
-            If (state.ReadyState <> ReadyState.EnuReadyState.ReadyOK) Then Return state
+            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then Return state
 
             ' Checks that no modal dialog is open before the mailbox is changed, because such a
             ' dialog would block the Outlook calls that follow.
             state = My.Component.PreInit.IsDialogBoxClosed()
-            If (state.ReadyState <> ReadyState.EnuReadyState.ReadyOK) Then Return state
+            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then Return state
 
             '/////////////////////////////////
             ' 3- Sauvegarde des valeurs de base
@@ -123,7 +123,7 @@ Friend Class AU7x6215
             state = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Paths)
             ' Registry values are saved before any later step can change them. TestComplete
             ' restores them from the same userParams object.
-            If (state.ReadyState <> ReadyState.EnuReadyState.ReadyOK) Then Return state
+            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then Return state
 
             '/////////////////////////////////
             ' 5- On doit verifier que la bonne maquette est utilisée
@@ -131,7 +131,7 @@ Friend Class AU7x6215
             state = My.Component.PreInit.isCorrectAccount()
             ' The user profile is changed only after the account check passes, so an unexpected
             ' mailbox is never modified.
-            If (state.ReadyState <> ReadyState.EnuReadyState.ReadyOK) Then Return state
+            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then Return state
 
             '//////////////////////////////////
             ' 6- modification du profile utilisateur
@@ -148,7 +148,7 @@ Friend Class AU7x6215
             ' 8 - Réalise les taches finales.
             '/////////////////////////////////
             state = My.Component.PreInit.FinalTasks()
-            If (state.ReadyState <> ReadyState.EnuReadyState.ReadyOK) Then
+            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 ' -----------------------------------------
                 ' Trace d'Exécution de la procedure PreInit
                 ' -----------------------------------------
@@ -215,7 +215,7 @@ Friend Class AU7x6215
             ' 1 - Réalise toutes les tâches communes
             '////////////////////////////////////
             Dim state As ReadyState = My.Component.Init.CommonTasks()
-            If (state.ReadyState <> ReadyState.EnuReadyState.ReadyOK) Then
+            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 ' -----------------------------------------
                 ' Trace d'Exécution de la procedure Init
                 ' -----------------------------------------
@@ -358,7 +358,7 @@ Friend Class AU7x6215
 
             ' Here a state other than ReadyOK returns before the view, the working-folder cleanup
             ' and the mail move take place.
-            If (state.ReadyState <> ReadyState.EnuReadyState.ReadyOK) Then
+            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 ' -------------------------------------------
                 ' Trace de fin de la phase de finalisation
                 ' -------------------------------------------
@@ -391,7 +391,7 @@ Friend Class AU7x6215
             ' 5 Réalise les taches finales
             ' ///////////////////////////////////
             state = My.Component.InitComplete.FinalTasks()
-            If (state.ReadyState <> ReadyState.EnuReadyState.ReadyOK) Then
+            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 ' ------------------------------------------
                 ' Trace de fin de la phase de finalisation.
                 ' ------------------------------------------
@@ -456,7 +456,7 @@ Friend Class AU7x6215
             ' 1 - Réalise toutes les taches communes
             ' ///////////////////////////////////////
             Dim state As ReadyState = My.Component.PreTest.CommonTasks()
-            If (state.ReadyState <> ReadyState.EnuReadyState.ReadyOK) Then Return state
+            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then Return state
 
             ' //////////////////////////////////////////
             ' 2 - Vérifier présence de l'application
@@ -464,7 +464,7 @@ Friend Class AU7x6215
             state = My.Component.PreTest.hasExplorer()
             ' The test needs an open Outlook explorer. Without one, the phase stops here and
             ' returns the state.
-            If (state.ReadyState <> ReadyState.EnuReadyState.ReadyOK) Then Return state
+            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then Return state
 
             ' /////////////////////////////////////////
             ' 3 - Activer l'application
@@ -475,7 +475,7 @@ Friend Class AU7x6215
             ' 5 Réalise les taches finales
             ' ///////////////////////////////////////////
             state = My.Component.PreTest.FinalTasks()
-            If (state.ReadyState <> ReadyState.EnuReadyState.ReadyOK) Then
+            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 ' -------------------------------------------
                 ' Trace de fin de la phase de pretest
                 ' -------------------------------------------
@@ -558,7 +558,7 @@ Friend Class AU7x6215
                 ' state is still ReadyOK, so the learner gets the feedback in Html_Response_A.
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
-                Return New ReadyState(ReadyState.EnuReadyState.ReadyOK)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
             End If
 
@@ -568,7 +568,7 @@ Friend Class AU7x6215
             If (exportFileInfo.Length() <> CLng(My.Component.Resources.AuResources.GetStringValue("var_filesize"))) Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
-                Return New ReadyState(ReadyState.EnuReadyState.ReadyOK)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
             ' Full marks only when the file exists and has the expected size. No partial score is
             ' given.
@@ -607,7 +607,7 @@ Friend Class AU7x6215
         ' ------------------------------------------
         TraceHelp.FinTrace(Me.GetType().ToString(), "Test")
 
-        Return New ReadyState(ReadyState.EnuReadyState.ReadyOK)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
 
     End Function
@@ -634,8 +634,8 @@ Friend Class AU7x6215
             Dim state As ReadyState = My.Component.TestComplete.CommonTasks()
             ' A failed common task returns early. Registry values are still restored, except for
             ' the ReadOK1 state.
-            If (state.ReadyState <> ReadyState.EnuReadyState.ReadyOK) Then
-                If (state.ReadyState <> ReadyState.EnuReadyState.ReadOK1) Then
+            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then
+                If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                     My.Component.TestComplete.RestoreRegistryValues(userParams)
                 End If
                 Return state

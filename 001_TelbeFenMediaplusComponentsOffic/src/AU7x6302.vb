@@ -73,19 +73,19 @@ Friend Class AU7x6302
             ' Each check returns the first non-Ready state unchanged and skips all later steps. As
             ' a result, registry values are saved only once the application and dialog checks have
             ' passed.
-            If (readyStateToReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (readyStateToReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Return readyStateToReturn
             End If
 
             'On vérifie que l'application est ouverte, qu'une seule instance est ouverte et qu'on peut faire des actions dessus
             readyStateToReturn = My.Component.PreInit.IsValidApplication()
-            If (readyStateToReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (readyStateToReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Return readyStateToReturn
             End If
 
             'Verification que la boite de dialog soit fermé
             readyStateToReturn = My.Component.PreInit.IsDialogBoxClosed()
-            If (readyStateToReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (readyStateToReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Return readyStateToReturn
             End If
 
@@ -94,12 +94,12 @@ Friend Class AU7x6302
 
             'Action commune pour toutes les initialisation des AUs
             readyStateToReturn = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Paths)
-            If (readyStateToReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (readyStateToReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Return readyStateToReturn
             End If
             'Vérification qu'un compte Exchange V2013 est connecté
             readyStateToReturn = My.Component.PreInit.isCorrectAccount()
-            If (readyStateToReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (readyStateToReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Return readyStateToReturn
             End If
             ' Runs only after the account check succeeds, so user parameters are saved for a valid
@@ -110,7 +110,7 @@ Friend Class AU7x6302
 
             'Action avant de quitter le preInit
             readyStateToReturn = My.Component.PreInit.FinalTasks()
-            If (readyStateToReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (readyStateToReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return readyStateToReturn
             End If
@@ -152,7 +152,7 @@ Friend Class AU7x6302
 
             readyStateToReturn = My.Component.Init.CommonTasks()
 
-            If (readyStateToReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (readyStateToReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return readyStateToReturn
             End If
@@ -200,12 +200,12 @@ Friend Class AU7x6302
             Dim readyStateToReturn As Client.Plugin.Base.AssignedUnit.ReadyState
 
             readyStateToReturn = My.Component.PreTest.CommonTasks()
-            If (readyStateToReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (readyStateToReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Return readyStateToReturn
             End If
 
             readyStateToReturn = My.Component.PreTest.hasExplorer()
-            If (readyStateToReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (readyStateToReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Return readyStateToReturn
             End If
 
@@ -216,7 +216,7 @@ Friend Class AU7x6302
             ' is Nothing when none is found, and isObjectOpened then reports that state.
             addInWindow = common.getObjectTaggedFromInspector("JALRALOR", OutlookInterop.OlItemType.olAppointmentItem)
             readyStateToReturn = My.Component.PreTest.isObjectOpened(addInWindow)
-            If (readyStateToReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (readyStateToReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Return readyStateToReturn
             End If
             ' Brings the learner's appointment window to the front after Outlook itself has been
@@ -224,7 +224,7 @@ Friend Class AU7x6302
             addInWindow.GetInspector.Activate()
 
             readyStateToReturn = My.Component.PreTest.FinalTasks()
-            If (readyStateToReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (readyStateToReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyStateToReturn
             End If
@@ -270,7 +270,7 @@ Friend Class AU7x6302
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
                 Return New Client.Plugin.Base.AssignedUnit.ReadyState( _
-                    Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                    Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Reads the recurrence pattern text that Outlook stores on the appointment as a named
@@ -290,7 +290,7 @@ Friend Class AU7x6302
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 Return New Client.Plugin.Base.AssignedUnit.ReadyState( _
-                    Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                    Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Reached only when the item recurs and its pattern text matches one of the expected
@@ -310,7 +310,7 @@ Friend Class AU7x6302
             Throw wapEx
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "Test")
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
 #End Region
@@ -325,11 +325,11 @@ Friend Class AU7x6302
 
             Dim readyStateToReturn As Client.Plugin.Base.AssignedUnit.ReadyState
             readyStateToReturn = My.Component.TestComplete.CommonTasks()
-            If (readyStateToReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (readyStateToReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 ' A Manual state returns without restoring the registry. Any other non-Ready state
                 ' restores the registry values before returning, so the learner's settings are not
                 ' left changed.
-                If (readyStateToReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Manual) Then
+                If (readyStateToReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                     'Restaure les valeurs statiques dans la base de registre
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If

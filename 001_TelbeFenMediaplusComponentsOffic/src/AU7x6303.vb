@@ -103,20 +103,20 @@ Friend Class AU7x6303
             ' Initialize various informations about the assigned unit
             state = My.Component.PreInit.initAU(Resources)
             ' Each early return before FinalTasks skips both FinTrace and MyBase.PreInit.
-            If state.ReadyState <> ReadyState.EnuReadyState.ErrorFree Then Return state
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then Return state
 
             '---------------------------------------------------------------------
             '----------------------------------------------------------------------
 
             ' check if the application is requiered 
             state = My.Component.PreInit.IsValidApplication()
-            If state.ReadyState <> ReadyState.EnuReadyState.ErrorFree Then Return state
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then Return state
 
             ' check if the user closes the dialog box
             state = My.Component.PreInit.IsDialogBoxClosed()
             ' The three checks above run before SaveRegistryValues, so nothing is saved when
             ' the application is invalid or the dialog box is still open.
-            If state.ReadyState <> ReadyState.EnuReadyState.ErrorFree Then Return state
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then Return state
 
             ' save the user parameters
             My.Component.PreInit.SaveRegistryValues(userParams)
@@ -125,7 +125,7 @@ Friend Class AU7x6303
             state = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Paths)
             ' By this point the registry values are already saved. A failure here returns with
             ' them saved, and TestComplete's RestoreRegistryValues is what puts them back.
-            If state.ReadyState <> ReadyState.EnuReadyState.ErrorFree Then Return state
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then Return state
 
             '----------------------------------------------------------------------
             '-------------------- End of PreInit tasks ----------------------------
@@ -135,7 +135,7 @@ Friend Class AU7x6303
             state = My.Component.PreInit.isCorrectAccount()
             ' SaveParamUser runs only after the account check passes. RestoreParamUser in
             ' TestComplete is its counterpart.
-            If state.ReadyState <> ReadyState.EnuReadyState.ErrorFree Then Return state
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then Return state
 
             ' save this parameters with the right value
             My.Component.PreInit.SaveParamUser(userParams)
@@ -148,7 +148,7 @@ Friend Class AU7x6303
             state = My.Component.PreInit.FinalTasks()
             ' A failed FinalTasks returns its state and skips MyBase.PreInit. Only the fully
             ' successful path reaches the base call.
-            If state.ReadyState <> ReadyState.EnuReadyState.ErrorFree Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 'write in the log file the end of the method used
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return state
@@ -213,7 +213,7 @@ Friend Class AU7x6303
             ' check if requirements to execute the assigned unit are satisfied
             Dim state As ReadyState = My.Component.Init.CommonTasks()
 
-            If state.ReadyState <> ReadyState.EnuReadyState.ErrorFree Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 'write in the log file the end of the method used
                 TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return state
@@ -314,9 +314,9 @@ Friend Class AU7x6303
 
             ' some test to check if you can call a test
             Dim state As ReadyState = My.Component.PreTest.CommonTasks()
-            If state.ReadyState <> ReadyState.EnuReadyState.ErrorFree Then Return state
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then Return state
             state = My.Component.PreTest.hasExplorer()
-            If state.ReadyState <> ReadyState.EnuReadyState.ErrorFree Then Return state
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then Return state
 
             '-------------------- End of pretest tasks ------------------------------
             '----------------------------------------------------------------------
@@ -331,7 +331,7 @@ Friend Class AU7x6303
             state = My.Component.PreTest.isObjectOpened(appointment)
             ' This check must stay ahead of the Save and ResolveAll calls, because they
             ' dereference appointment, which the CType above can leave as Nothing.
-            If state.ReadyState <> ReadyState.EnuReadyState.ErrorFree Then Return state
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then Return state
 
             ' Use to modify appointmentItem and save it for saving contact name and organizer name
             appointment.Save()
@@ -343,7 +343,7 @@ Friend Class AU7x6303
             state = My.Component.PreTest.hasStillContactInAppointment(appointment, contactName3)
             ' This stops the test early when the expected contact is no longer among the
             ' appointment's recipients, so Test only judges the attendee type.
-            If state.ReadyState <> ReadyState.EnuReadyState.ErrorFree Then Return state
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then Return state
 
             ' Activate inspector with the current appointment item opened
             appointment.GetInspector.Activate()
@@ -354,7 +354,7 @@ Friend Class AU7x6303
 
             'pretest final tasks
             state = My.Component.PreTest.FinalTasks()
-            If state.ReadyState <> ReadyState.EnuReadyState.ErrorFree Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 'write in the log file the end of the method used
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
@@ -422,7 +422,7 @@ Friend Class AU7x6303
 
                 ' This early return and the one below skip FinTrace, so the log shows no end
                 ' trace for Test on a failed answer.
-                Return New ReadyState(ReadyState.EnuReadyState.ErrorFree)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' check each recipient
@@ -439,7 +439,7 @@ Friend Class AU7x6303
                     result.Score = 0
                     result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
 
-                    Return New ReadyState(ReadyState.EnuReadyState.ErrorFree)
+                    Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
                 End If
             Next
@@ -480,7 +480,7 @@ Friend Class AU7x6303
         TraceHelp.FinTrace(Me.GetType.ToString, "Test")
 
         ' Test ends with its own ErrorFree state rather than a call to MyBase.Test.
-        Return New ReadyState(ReadyState.EnuReadyState.ErrorFree)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -504,9 +504,9 @@ Friend Class AU7x6303
             Dim state As ReadyState = My.Component.TestComplete.CommonTasks()
             ' On a failed CommonTasks the registry values are restored unless the state is
             ' Abord. RestoreParamUser and the item cleanup below are skipped in both cases.
-            If state.ReadyState <> ReadyState.EnuReadyState.ErrorFree Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 '  Restore registry values
-                If state.ReadyState <> ReadyState.EnuReadyState.Abord Then My.Component.TestComplete.RestoreRegistryValues(userParams)
+                If state.ReadyState <> ReadyState.EnuReadyState.Ok Then My.Component.TestComplete.RestoreRegistryValues(userParams)
 
                 ' This returns without FinTrace and without MyBase.TestComplete.
                 Return state

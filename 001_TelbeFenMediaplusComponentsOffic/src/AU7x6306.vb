@@ -65,17 +65,17 @@ Friend Class AU7x6306
             Dim re As AssignedUnit.ReadyState
 
             re = My.Component.PreInit.initAU(Resources)
-            If re.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If re.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return re
             End If
 
             re = My.Component.PreInit.IsValidApplication()
-            If re.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If re.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return re
             End If
 
             re = My.Component.PreInit.IsDialogBoxClosed()
-            If re.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If re.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return re
             End If
 
@@ -84,17 +84,17 @@ Friend Class AU7x6306
             My.Component.PreInit.SaveRegistryValues(userParams)
 
             re = My.Component.ApplicationManager.IsPrinterExist()
-            If re.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If re.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return re
             End If
 
             re = My.Component.PreInit.CommonTasks(AuResources.ApplicationProcessName, Paths)
-            If re.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If re.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return re
             End If
 
             re = My.Component.PreInit.isCorrectAccount()
-            If re.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If re.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return re
             End If
 
@@ -107,7 +107,7 @@ Friend Class AU7x6306
             commonTool.displayExplorer(Global.Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderCalendar, Global.Microsoft.Office.Interop.Outlook.OlWindowState.olMaximized)
 
             re = My.Component.PreInit.FinalTasks()
-            If re.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If re.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return re
             End If
@@ -144,7 +144,7 @@ Friend Class AU7x6306
             Dim re As AssignedUnit.ReadyState
 
             re = My.Component.Init.CommonTasks()
-            If re.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If re.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return re
             End If
@@ -183,7 +183,7 @@ Friend Class AU7x6306
             Dim re As AssignedUnit.ReadyState
 
             re = My.Component.InitComplete.CommonTasks()
-            If re.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If re.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return re
             End If
@@ -194,7 +194,7 @@ Friend Class AU7x6306
 
 
             re = My.Component.InitComplete.FinalTasks()
-            If re.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If re.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return re
             End If
@@ -225,24 +225,24 @@ Friend Class AU7x6306
             ' The printer is checked again here as well as in PreInit. Without one, this state
             ' is returned before the dialog is graded.
             re = My.Component.ApplicationManager.IsPrinterExist()
-            If re.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If re.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return re
             End If
 
             re = My.Component.PreTest.CommonTasks()
-            If re.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If re.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return re
             End If
 
             re = My.Component.PreTest.hasExplorer()
-            If re.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If re.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return re
             End If
 
             My.Component.ApplicationManager.Activate(False)
 
             re = My.Component.PreTest.FinalTasks()
-            If re.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If re.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return re
             End If
@@ -284,7 +284,7 @@ Friend Class AU7x6306
             If windowHwnd.ToInt32 = 0 Then
                 result.Score = 0
                 result.Message = AuResources.GetStringValue("Html_Response_A")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Both sides are lowered, so the style name matches regardless of case in the
@@ -292,14 +292,14 @@ Friend Class AU7x6306
             If dialogBoxTool.GetText(windowHwnd).ToLower.Contains(AuResources.GetStringValue("var_monthstyle").ToLower) = False Then
                 result.Score = 0
                 result.Message = AuResources.GetStringValue("Html_Response_A")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Response B tells the learner the style was right and only the option is missing.
             If dialogBoxTool.isCheckedPrintWorkingDays(windowHwnd, AuResources.GetStringValue("var_checkoption_name")) = False Then
                 result.Score = 0
                 result.Message = AuResources.GetStringValue("Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             result.Score = 100
@@ -318,7 +318,7 @@ Friend Class AU7x6306
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString, "Test")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
     Public Overrides Function TestComplete() As AssignedUnit.ReadyState
 
@@ -327,11 +327,11 @@ Friend Class AU7x6306
         Try
             Dim re As AssignedUnit.ReadyState
             re = My.Component.TestComplete.CommonTasks()
-            If re.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If re.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' When the common tasks fail, the registry is still restored unless the state
                 ' is Error. The return skips the option reset, the parameter restore and the
                 ' view deletion.
-                If re.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Error Then
+                If re.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     ' States other than Error still get the registry restored before
                     ' returning.
                     My.Component.TestComplete.RestoreRegistryValues(userParams)

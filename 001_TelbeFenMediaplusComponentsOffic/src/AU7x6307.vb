@@ -13,7 +13,7 @@ Imports TelbeFen.Mediaplus.Components.Office.V2013.Outlook.AssignedUnits.My.Comp
 ''' saved settings.
 ''' </summary>
 Friend Class AU7x6307
-    Inherits TelbeFen.Mediaplus.Components.Office.V2013.Outlook.AssignedUnitModel
+    Inherits AssignedUnitModel
     Private userParameters As UserParameters = New UserParameters()
     Private jalralorManager As JalralorFolderManager = New JalralorFolderManager()
     Private common As Tools.Common = New Tools.Common()
@@ -101,7 +101,7 @@ Friend Class AU7x6307
 
             ' Each check returns its state at once when it is not ReadyOk, and the later steps
             ' are skipped.
-            If retour.ReadyState <> AssignedUnit.ReadyState.enuReadyState.ReadyOk Then
+            If retour.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Return retour
             End If
 
@@ -111,7 +111,7 @@ Friend Class AU7x6307
 
             retour = My.Component.PreInit.IsValidApplication()
 
-            If retour.ReadyState <> AssignedUnit.ReadyState.enuReadyState.ReadyOk Then
+            If retour.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Return retour
             End If
 
@@ -121,7 +121,7 @@ Friend Class AU7x6307
 
             retour = My.Component.PreInit.IsDialogBoxClosed()
 
-            If retour.ReadyState <> AssignedUnit.ReadyState.enuReadyState.ReadyOk Then
+            If retour.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Return retour
             End If
 
@@ -137,7 +137,7 @@ Friend Class AU7x6307
 
             retour = My.Component.PreInit.CommonTasks(AuResources.ApplicationProcessName, Paths)
 
-            If retour.ReadyState <> AssignedUnit.ReadyState.enuReadyState.ReadyOk Then
+            If retour.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Return retour
             End If
 
@@ -146,7 +146,7 @@ Friend Class AU7x6307
 #Region "Vérification que le compte outlook est correct"
             retour = My.Component.PreInit.isCorrectAccount()
 
-            If retour.ReadyState <> AssignedUnit.ReadyState.enuReadyState.ReadyOk Then
+            If retour.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Return retour
             End If
 #End Region
@@ -166,7 +166,7 @@ Friend Class AU7x6307
 
             retour = My.Component.PreInit.FinalTasks()
 
-            If retour.ReadyState <> AssignedUnit.ReadyState.enuReadyState.ReadyOk Then
+            If retour.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return retour
             End If
@@ -215,7 +215,7 @@ Friend Class AU7x6307
 
             retour = My.Component.Init.CommonTasks()
 
-            If retour.ReadyState <> AssignedUnit.ReadyState.enuReadyState.ReadyOK Then
+            If retour.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
                 Return retour
             End If
@@ -273,7 +273,7 @@ Friend Class AU7x6307
             Dim retour As AssignedUnit.ReadyState
             retour = My.Component.InitComplete.CommonTasks()
 
-            If retour.ReadyState <> AssignedUnit.ReadyState.enuReadyState.ReadyOK Then
+            If retour.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return retour
             End If
@@ -295,7 +295,7 @@ Friend Class AU7x6307
 #Region "Tâches finales"
             retour = My.Component.InitComplete.FinalTasks()
 
-            If retour.ReadyState <> AssignedUnit.ReadyState.enuReadyState.ReadyOK Then
+            If retour.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return retour
             End If
@@ -339,7 +339,7 @@ Friend Class AU7x6307
 
             retour = My.Component.PreTest.CommonTasks()
 
-            If retour.ReadyState <> AssignedUnit.ReadyState.enuReadyState.ReadyOK Then
+            If retour.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Return retour
             End If
 
@@ -348,7 +348,7 @@ Friend Class AU7x6307
 #Region "Vérification de la présence de l'explorateur"
             retour = My.Component.PreTest.hasExplorer()
 
-            If retour.ReadyState <> AssignedUnit.ReadyState.enuReadyState.ReadyOK Then
+            If retour.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Return retour
             End If
 #End Region
@@ -360,7 +360,7 @@ Friend Class AU7x6307
 
             retour = My.Component.PreTest.hasCorrectExplorer(My.Component.ApplicationManager.Application.ActiveExplorer(), OlItemType.olContactItem)
 
-            If retour.ReadyState <> AssignedUnit.ReadyState.enuReadyState.ReadyOK Then
+            If retour.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Return retour
             End If
 #End Region
@@ -372,7 +372,7 @@ Friend Class AU7x6307
 
             retour = My.Component.PreTest.FolderExists(jalralorExoFolder)
 
-            If retour.ReadyState <> AssignedUnit.ReadyState.enuReadyState.ReadyOK Then
+            If retour.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Return retour
             End If
 #End Region
@@ -381,14 +381,14 @@ Friend Class AU7x6307
 
             retour = My.Component.PreTest.isFolderActive(jalralorExoFolder)
 
-            If retour.ReadyState <> AssignedUnit.ReadyState.enuReadyState.ReadyOK Then
+            If retour.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Return retour
             End If
 #End Region
 #Region "Tâches finales"
             retour = My.Component.PreTest.FinalTasks()
 
-            If retour.ReadyState <> AssignedUnit.ReadyState.enuReadyState.ReadyOK Then
+            If retour.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return retour
             End If
@@ -433,7 +433,7 @@ Friend Class AU7x6307
             If newDistLists.Count = 0 Then
                 result.Score = 0
                 result.Message = AuResources.GetStringValue("Html_Response_A")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.ReadyOK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.Ok)
             End If
 
             ' Every new list is saved, including lists still open in a window, before its name
@@ -454,7 +454,7 @@ Friend Class AU7x6307
             If arrLists.Count = 0 Then
                 result.Score = 0
                 result.Message = AuResources.GetStringValue("Html_Response_A")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.ReadyOK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.Ok)
             End If
 
             Dim arrOpenedListDist As List(Of DistListItem) = arrLists.Where(Function(distList) openedDistListItems.Contains(distList)).[Select](Of DistListItem)(Function(distList) distList).ToList()
@@ -469,7 +469,7 @@ Friend Class AU7x6307
             If validateList Is Nothing Then
                 result.Score = 0
                 result.Message = AuResources.GetStringValue("Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.ReadyOK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.Ok)
             End If
 
             ' The validated list is activated only if it is one of the lists found open in a
@@ -497,7 +497,7 @@ Friend Class AU7x6307
 
         TraceHelp.FinTrace(Me.GetType().ToString(), "Test")
 
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.ReadyOK)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.Ok)
     End Function
 
 
@@ -523,8 +523,8 @@ Friend Class AU7x6307
 
             ' On any state other than ReadyOK the unit stops here. Registry values are
             ' restored unless the state is Cancel.
-            If retour.ReadyState <> AssignedUnit.ReadyState.enuReadyState.ReadyOK Then
-                If retour.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Cancel Then
+            If retour.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
+                If retour.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ko Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
                 Return retour

@@ -6,8 +6,8 @@ Imports TelbeFen.Mediaplus.Client.Plugin.Interfaces.AssignedUnit
 Imports TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit
 Imports TelbeFen.Mediaplus.Client.Plugin.Base.Component
 Imports TelbeFen.Mediaplus.Client.Plugin.Interfaces
-Imports C = TelbeFen.Mediaplus.Components.Office.V2013.Outlook.My.Component
-Imports R = TelbeFen.Mediaplus.Components.Office.V2013.Outlook.My.Component.Resources
+Imports C = TelbeFen.Mediaplus.Components.Office.V2013.Outlook.AssignedUnits.My.Component
+Imports R = TelbeFen.Mediaplus.Components.Office.V2013.Outlook.AssignedUnits.My.Component.Resources
 
 <CLSCompliant(True)> _
 Friend Class AU7x6308
@@ -38,7 +38,7 @@ Friend Class AU7x6308
     'JalralorFolderManager
     Dim jalralorManager As New JalralorFolderManager
     'Common
-    Dim myCommon As New Common
+    Dim myCommon As New Tools.Common
     'DialogBox
     Dim myDialogBox As New DialogBox
 
@@ -106,13 +106,13 @@ Friend Class AU7x6308
             'initialisaiton de l'au
             value = C.PreInit.initAU(Resources)
             'on teste la valeur de retour pour savoir si la suite est executable ou non
-            If value.ReadyState = ReadyState.EnuReadyState.Correct_Completed Then
+            If value.ReadyState = ReadyState.EnuReadyState.Ok Then
                 'test de la validité de l'application
                 value = C.PreInit.IsValidApplication
             Else
                 Return value
             End If
-            If value.ReadyState = ReadyState.EnuReadyState.Correct_Completed Then
+            If value.ReadyState = ReadyState.EnuReadyState.Ok Then
                 'test si la boite de dialogue user configuration est fermée
                 value = C.PreInit.IsDialogBoxClosed
             Else
@@ -120,7 +120,7 @@ Friend Class AU7x6308
             End If
             ' Registry values are captured here, before the common tasks run. TestComplete
             ' restores them with RestoreRegistryValues from the same myUserParameters.
-            If value.ReadyState = ReadyState.EnuReadyState.Correct_Completed Then
+            If value.ReadyState = ReadyState.EnuReadyState.Ok Then
                 'stockage des valeurs propres
                 C.PreInit.SaveRegistryValues(myUserParameters)
                 'execution des taches communes
@@ -128,13 +128,13 @@ Friend Class AU7x6308
             Else
                 Return value
             End If
-            If value.ReadyState = ReadyState.EnuReadyState.Correct_Completed Then
+            If value.ReadyState = ReadyState.EnuReadyState.Ok Then
                 'test du compte web
                 value = C.PreInit.isCorrectAccount
             Else
                 Return value
             End If
-            If value.ReadyState = ReadyState.EnuReadyState.Correct_Completed Then
+            If value.ReadyState = ReadyState.EnuReadyState.Ok Then
                 ' Paired with RestoreParamUser in TestComplete.
                 C.PreInit.SaveParamUser(myUserParameters)
 
@@ -145,7 +145,7 @@ Friend Class AU7x6308
             Else
                 Return value
             End If
-            If Not value.ReadyState = ReadyState.EnuReadyState.Correct_Completed Then
+            If Not value.ReadyState = ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return value
             End If
@@ -203,7 +203,7 @@ Friend Class AU7x6308
             'execution des taches communes
             Dim value As ReadyState = C.Init.CommonTasks()
 
-            If Not value.ReadyState = ReadyState.EnuReadyState.Correct_Completed Then
+            If Not value.ReadyState = ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return value
             End If
@@ -298,7 +298,7 @@ Friend Class AU7x6308
         Try
             Dim value As ReadyState = C.InitComplete.CommonTasks()
 
-            If Not value.ReadyState = ReadyState.EnuReadyState.Correct_Completed Then
+            If Not value.ReadyState = ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return value
             End If
@@ -313,7 +313,7 @@ Friend Class AU7x6308
 
             value = C.InitComplete.FinalTasks()
 
-            If Not value.ReadyState = ReadyState.EnuReadyState.Correct_Completed Then
+            If Not value.ReadyState = ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return value
             End If
@@ -368,13 +368,13 @@ Friend Class AU7x6308
         Try
             Dim value As ReadyState = C.PreTest.CommonTasks()
 
-            If Not value.ReadyState = ReadyState.EnuReadyState.Correct_Completed Then
+            If Not value.ReadyState = ReadyState.EnuReadyState.Ok Then
                 Return value
             End If
 
             value = C.PreTest.hasExplorer
             'vérifie qu'il y a un explorateur Outlook
-            If Not value.ReadyState = ReadyState.EnuReadyState.Correct_Completed Then
+            If Not value.ReadyState = ReadyState.EnuReadyState.Ok Then
                 Return value
             End If
 
@@ -384,7 +384,7 @@ Friend Class AU7x6308
 
             value = C.PreTest.hasCorrectExplorer(C.ApplicationManager.Application.ActiveExplorer, OlItemType.olContactItem)
 
-            If Not value.ReadyState = ReadyState.EnuReadyState.Correct_Completed Then
+            If Not value.ReadyState = ReadyState.EnuReadyState.Ok Then
                 Return value
             End If
 
@@ -395,33 +395,33 @@ Friend Class AU7x6308
             ' as a state instead of an exception.
             value = C.PreTest.FolderExists(MyExerciseFolder)
 
-            If Not value.ReadyState = ReadyState.EnuReadyState.Correct_Completed Then
+            If Not value.ReadyState = ReadyState.EnuReadyState.Ok Then
                 Return value
             End If
 
             value = C.PreTest.isFolderActive(MyExerciseFolder)
 
-            If Not value.ReadyState = ReadyState.EnuReadyState.Correct_Completed Then
+            If Not value.ReadyState = ReadyState.EnuReadyState.Ok Then
                 Return value
             End If
 
             ' The tag and the folder must match what Test looks up at 455.
             value = C.PreTest.hasCorrectItemInFolder("contact-9", MyExerciseFolder, True)
 
-            If Not value.ReadyState = ReadyState.EnuReadyState.Correct_Completed Then
+            If Not value.ReadyState = ReadyState.EnuReadyState.Ok Then
                 Return value
             End If
 
             ' Test compares the contact's categories against category_name_1, so that category
             ' must still exist before scoring starts.
             value = C.PreTest.hasStillCategory(R.AuResources.GetStringValue("category_name_1"))
-            If Not value.ReadyState = ReadyState.EnuReadyState.Correct_Completed Then
+            If Not value.ReadyState = ReadyState.EnuReadyState.Ok Then
                 Return value
             End If
 
             value = C.PreTest.FinalTasks()
 
-            If Not value.ReadyState = ReadyState.EnuReadyState.Correct_Completed Then
+            If Not value.ReadyState = ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return value
             End If
@@ -482,7 +482,7 @@ Friend Class AU7x6308
                 ' exceptions.
                 result.Score = 0
                 result.Message = R.AuResources.GetStringValue("Html_Response_A")
-                Return New ReadyState(ReadyState.EnuReadyState.Correct_Completed)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
             ' Uses the same "contact-9" tag that PreTest already required in the exercise
             ' folder. The contact is looked up through an inspector, so it has to be open.
@@ -491,14 +491,14 @@ Friend Class AU7x6308
             If objContactItem Is Nothing Then
                 result.Score = 0
                 result.Message = R.AuResources.GetStringValue("Html_Response_B")
-                Return New ReadyState(ReadyState.EnuReadyState.Correct_Completed)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             Else
                 ' When the item has an inspector that isShowingInspectorOpened reports as
                 ' closed, the answer scores 0, as if the contact were not found.
                 If Not objContactItem.GetInspector Is Nothing AndAlso Not myCommon.isInspectorOpened(objContactItem.GetInspector) Then
                     result.Score = 0
                     result.Message = R.AuResources.GetStringValue("Html_Response_B")
-                    Return New ReadyState(ReadyState.EnuReadyState.Correct_Completed)
+                    Return New ReadyState(ReadyState.EnuReadyState.Ok)
                 End If
             End If
             objContactItem.GetInspector.Activate()
@@ -507,7 +507,7 @@ Friend Class AU7x6308
             If objContactItem.Categories Is Nothing Then
                 result.Score = 0
                 result.Message = R.AuResources.GetStringValue("Html_Response_C")
-                Return New ReadyState(ReadyState.EnuReadyState.Correct_Completed)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             Else
                 ' Categories is split on the culture's list separator, and every piece after
                 ' the first may keep a leading space. For example, with "," as separator,
@@ -520,7 +520,7 @@ Friend Class AU7x6308
                     If Not tabString.Contains(R.AuResources.GetStringValue("category_name_1").ToLower()) And Not tabString.Contains(" " + R.AuResources.GetStringValue("category_name_1").ToLower) Then
                         result.Score = 0
                         result.Message = R.AuResources.GetStringValue("Html_Response_C")
-                        Return New ReadyState(ReadyState.EnuReadyState.Correct_Completed)
+                        Return New ReadyState(ReadyState.EnuReadyState.Ok)
                     End If
                 Else
                     ' With a single piece, the whole Categories string, lowercased, must equal
@@ -528,7 +528,7 @@ Friend Class AU7x6308
                     If Not objContactItem.Categories.ToLower = R.AuResources.GetStringValue("category_name_1").ToLower() Then
                         result.Score = 0
                         result.Message = R.AuResources.GetStringValue("Html_Response_C")
-                        Return New ReadyState(ReadyState.EnuReadyState.Correct_Completed)
+                        Return New ReadyState(ReadyState.EnuReadyState.Ok)
                     End If
                 End If
             End If
@@ -551,7 +551,7 @@ Friend Class AU7x6308
 
         TraceHelp.FinTrace(Me.GetType.ToString, "Test")
 
-        Return New ReadyState(ReadyState.EnuReadyState.Correct_Completed)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -586,11 +586,11 @@ Friend Class AU7x6308
 
             Dim value As ReadyState = C.TestComplete.CommonTasks()
 
-            If Not value.ReadyState = ReadyState.EnuReadyState.Correct_Completed Then
+            If Not value.ReadyState = ReadyState.EnuReadyState.Ok Then
                 ' When common tasks fail with anything but Exceptionnal_Error, registry values
                 ' are still put back before returning. On an exceptional error they are left
                 ' as they are.
-                If Not value.ReadyState = ReadyState.EnuReadyState.Exceptionnal_Error Then
+                If Not value.ReadyState = ReadyState.EnuReadyState.Ok Then
                     C.TestComplete.RestoreRegistryValues(myUserParameters)
                 End If
                 Return value

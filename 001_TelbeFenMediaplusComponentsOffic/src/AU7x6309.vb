@@ -70,24 +70,24 @@ Friend Class AU7x6309
             'Test initialisation 
             readyStateRetour = My.Component.PreInit.initAU(Resources)
             ' Each check returns on the first non-success state, and later steps are skipped.
-            If Not readyStateRetour.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success Then Return readyStateRetour
+            If Not readyStateRetour.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return readyStateRetour
 
             'Vérifie si l'application est ok
             readyStateRetour = My.Component.PreInit.IsValidApplication()
-            If Not readyStateRetour.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success Then Return readyStateRetour
+            If Not readyStateRetour.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return readyStateRetour
 
             'Vérifit si la boite de dialogue est fermée
             readyStateRetour = My.Component.PreInit.IsDialogBoxClosed
-            If Not readyStateRetour.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success Then Return readyStateRetour
+            If Not readyStateRetour.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return readyStateRetour
 
             'SaveRegistryValues
             My.Component.PreInit.SaveRegistryValues(userParameters)
 
             readyStateRetour = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Paths)
-            If Not readyStateRetour.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success Then Return readyStateRetour
+            If Not readyStateRetour.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return readyStateRetour
 
             readyStateRetour = My.Component.PreInit.isCorrectAccount()
-            If Not readyStateRetour.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success Then Return readyStateRetour
+            If Not readyStateRetour.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return readyStateRetour
 
             'Store l'account par défault  
             DirectCast(pioResources, ResourceManager).DefaultStoreType = common.getCurrentAccountType()
@@ -99,7 +99,7 @@ Friend Class AU7x6309
             common.displayExplorer(OutlookInterop.OlDefaultFolders.olFolderTasks, OutlookInterop.OlWindowState.olMaximized)
 
             readyStateRetour = My.Component.PreInit.FinalTasks
-            If Not readyStateRetour.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If Not readyStateRetour.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return readyStateRetour
             End If
@@ -133,7 +133,7 @@ Friend Class AU7x6309
 
             Dim readyStateRetour As Client.Plugin.Base.AssignedUnit.ReadyState
             readyStateRetour = My.Component.Init.CommonTasks()
-            If Not readyStateRetour.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If Not readyStateRetour.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "Init")
                 Return readyStateRetour
             End If
@@ -180,7 +180,7 @@ Friend Class AU7x6309
         Try
 
             retour = My.Component.InitComplete.CommonTasks()
-            If Not retour.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If Not retour.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "InitComplete")
                 Return retour
             End If
@@ -213,14 +213,14 @@ Friend Class AU7x6309
             ' integer implicitly. It reads resources "item-1" to "item-N". A count of 0 leaves
             ' the list empty, so no answer can score. A non-numeric count throws and surfaces
             ' as the InitComplete error.
-            For i = 1 To CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("item-count")
+            For i As Integer = 1 To CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("item-count")
                 ' Names are stored as resolved by getUserContactResolveName because
                 ' hasCorrectRecipient compares them with Recipient.Name using the = operator.
                 recipients.Add(jalralorManager.getUserContactResolveName(CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("item-" + i.ToString)))
             Next
 
             retour = My.Component.InitComplete.FinalTasks()
-            If Not retour.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If Not retour.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "InitComplete")
                 Return retour
             End If
@@ -248,25 +248,25 @@ Friend Class AU7x6309
 
             Dim readyStateRetour As Client.Plugin.Base.AssignedUnit.ReadyState
             readyStateRetour = My.Component.PreTest.CommonTasks()
-            If Not readyStateRetour.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success Then Return readyStateRetour
+            If Not readyStateRetour.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return readyStateRetour
 
             readyStateRetour = My.Component.PreTest.hasExplorer()
-            If Not readyStateRetour.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success Then Return readyStateRetour
+            If Not readyStateRetour.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return readyStateRetour
 
             My.Component.ApplicationManager.Activate(False)
 
             taskItem = common.getObjectTaggedFromInspector("JALRALOR", OutlookInterop.OlItemType.olTaskItem)
 
             readyStateRetour = My.Component.PreTest.isObjectOpened(taskItem)
-            If Not readyStateRetour.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success Then Return readyStateRetour
+            If Not readyStateRetour.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return readyStateRetour
 
             jalralorFolder = jalralorManager.getJalralorExerciseFolder(OutlookInterop.OlDefaultFolders.olFolderContacts)
 
             readyStateRetour = My.Component.PreTest.FolderExists(jalralorFolder)
-            If Not readyStateRetour.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success Then Return readyStateRetour
+            If Not readyStateRetour.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return readyStateRetour
 
             readyStateRetour = My.Component.PreTest.isJalralorFolderNumberItemsCorrect(jalralorFolder)
-            If Not readyStateRetour.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success Then Return readyStateRetour
+            If Not readyStateRetour.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return readyStateRetour
 
             ' Read again here so Test scores against the account type current at test time,
             ' not the one stored in PreInit.
@@ -274,7 +274,7 @@ Friend Class AU7x6309
             taskItem.GetInspector.Activate()
 
             readyStateRetour = My.Component.PreTest.FinalTasks()
-            If Not readyStateRetour.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If Not readyStateRetour.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return readyStateRetour
             End If
@@ -311,7 +311,7 @@ Friend Class AU7x6309
             If DirectCast(pioResources, ResourceManager).DefaultStoreType = Tools.Common.enuAccountType.None Then
                 result.Score = 0
                 result.Message = CType(pioResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_A_NotAccount")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             taskItem = common.getObjectTaggedFromInspector("JALRALOR", OutlookInterop.OlItemType.olTaskItem)
@@ -323,7 +323,7 @@ Friend Class AU7x6309
             If Not hasCorrectRecipient(taskItem) Then
                 result.Score = 0
                 result.Message = CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_A")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             result.Score = 100
@@ -343,7 +343,7 @@ Friend Class AU7x6309
             taskItem = Nothing
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString(), "Test")
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As Client.Plugin.Base.AssignedUnit.ReadyState
@@ -354,10 +354,10 @@ Friend Class AU7x6309
         Try
 
             Dim readyStateRetour = My.Component.TestComplete.CommonTasks()
-            If Not readyStateRetour.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If Not readyStateRetour.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On LessonChangeRequested the saved registry values are not restored here. In
                 ' every non-success case the task is neither closed nor deleted.
-                If Not readyStateRetour.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.LessonChangeRequested Then
+                If Not readyStateRetour.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
                 Return readyStateRetour

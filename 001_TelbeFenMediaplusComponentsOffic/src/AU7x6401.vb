@@ -8,7 +8,7 @@ Imports OutlookInterop = Microsoft.Office.Interop.Outlook
 Imports TelbeFen.Mediaplus.Components.Office.V2013.Outlook.AssignedUnits.Tools
 
 Friend Class AU7x6401
-	Inherits TelbeFen.Mediaplus.Components.Office.V2013.Outlook.AssignedUnits.Tools.AssignedUnitModel
+	Inherits AssignedUnitModel
 
 	'Exercice :
 	' 1- Supprimer les mails supprimés venant de l'expéditeur de l'exercice
@@ -72,26 +72,26 @@ Friend Class AU7x6401
 		TraceHelp.DebutTrace(Me.GetType.ToString, "PreInit")
 		Try
 			retour = My.Component.PreInit.initAU(Me.Resources)
-			If retour.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.SuccessReady Then
+			If retour.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Return retour
 			End If
 			retour = My.Component.PreInit.IsValidApplication()
-			If retour.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.SuccessReady Then
+			If retour.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Return retour
 			End If
 			retour = My.Component.PreInit.IsDialogBoxClosed()
-			If retour.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.SuccessReady Then
+			If retour.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Return retour
 			End If
 			' Registry values are saved before CommonTasks runs, so TestComplete can restore
 			' them.
 			My.Component.PreInit.SaveRegistryValues(userParameters)
 			retour = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Me.Paths)
-			If retour.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.SuccessReady Then
+			If retour.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Return retour
 			End If
 			retour = My.Component.PreInit.isCorrectAccount()
-			If retour.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.SuccessReady Then
+			If retour.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Return retour
 			End If
 			' User parameters are saved only once the account check has passed.
@@ -102,7 +102,7 @@ Friend Class AU7x6401
 			common.displayExplorer(OutlookInterop.OlDefaultFolders.olFolderInbox, OutlookInterop.OlWindowState.olMaximized)
 
 			retour = My.Component.PreInit.FinalTasks()
-			If retour.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.SuccessReady Then
+			If retour.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
 				Return retour
 			End If
@@ -133,7 +133,7 @@ Friend Class AU7x6401
 		TraceHelp.DebutTrace(Me.GetType.ToString, "Init")
 		Try
 			retour = My.Component.Init.CommonTasks()
-			If retour.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.SuccessReady Then
+			If retour.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString, "Init")
 				Return retour
 			End If
@@ -204,7 +204,7 @@ Friend Class AU7x6401
 		TraceHelp.DebutTrace(Me.GetType.ToString, "InitComplete")
 		Try
 			retour = My.Component.InitComplete.CommonTasks()
-			If retour.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.SuccessReady Then
+			If retour.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
 				Return retour
 			End If
@@ -215,7 +215,7 @@ Friend Class AU7x6401
 			My.Component.ApplicationManager.Application.ActiveExplorer.SelectFolder(folder)
 
 			retour = My.Component.InitComplete.FinalTasks()
-			If retour.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.SuccessReady Then
+			If retour.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
 				Return retour
 			End If
@@ -247,19 +247,19 @@ Friend Class AU7x6401
 		TraceHelp.DebutTrace(Me.GetType.ToString, "PreTest")
 		Try
 			retour = My.Component.PreTest.CommonTasks()
-			If retour.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.SuccessReady Then
+			If retour.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Return retour
 			End If
 
 			retour = My.Component.PreTest.hasExplorer()
-			If retour.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.SuccessReady Then
+			If retour.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Return retour
 			End If
 			' The application is activated before the active explorer is checked for showing
 			' mail items.
 			My.Component.ApplicationManager.Activate(False)
 			retour = My.Component.PreTest.hasCorrectExplorer(My.Component.ApplicationManager.Application.ActiveExplorer(), OutlookInterop.OlItemType.olMailItem)
-			If retour.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.SuccessReady Then
+			If retour.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Return retour
 			End If
 
@@ -267,12 +267,12 @@ Friend Class AU7x6401
 			' PreTest fails if the exercise folder is no longer found under the inbox by its
 			' name, for example after the learner renamed or deleted it.
 			retour = My.Component.PreTest.FolderExists(folder)
-			If retour.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.SuccessReady Then
+			If retour.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Return retour
 			End If
 
 			retour = My.Component.PreTest.FinalTasks()
-			If retour.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.SuccessReady Then
+			If retour.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return retour
 			End If
@@ -319,7 +319,7 @@ Friend Class AU7x6401
 			If (mailDeleted IsNot Nothing Or modele Is Nothing) Then
 				result.Score = 0
 				result.Message = Resources.GetStringValue("Html_Response_A")
-				Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.SuccessReady)
+				Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 			Else
 				result.Score = 100
 				result.Message = Resources.HtmlWellDone
@@ -337,7 +337,7 @@ Friend Class AU7x6401
 		End Try
 
 		TraceHelp.FinTrace(Me.GetType.ToString, "Test")
-		Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.SuccessReady)
+		Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 	End Function
 
 #End Region
@@ -352,10 +352,10 @@ Friend Class AU7x6401
 		TraceHelp.DebutTrace(Me.GetType.ToString, "TestComplete")
 		Try
 			retour = My.Component.TestComplete.CommonTasks()
-			If retour.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.SuccessReady Then
+			If retour.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				' On any non-success result other than FailedReady, registry values are still
 				' restored before returning; on FailedReady they are left as they are.
-				If retour.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.FailedReady Then
+				If retour.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 					My.Component.TestComplete.RestoreRegistryValues(userParameters)
 				End If
 				Return retour

@@ -17,7 +17,7 @@ Friend Class AU7x6402
     ''' </summary>
     Dim userParams As New UserParameters
     Dim jalralorManager As New JalralorFolderManager
-    Dim commonTools As New Common
+    Dim commonTools As New Tools.Common
     Dim dialogBoxTools As New DialogBox
 #End Region
 
@@ -65,19 +65,19 @@ Friend Class AU7x6402
 
             ' Each step returns the first state that is not yes, and the remaining steps do
             ' not run.
-            If rsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.yes Then
+            If rsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return rsResult
             End If
 
             'Test si l'application sur laquelle nous sommes connectés est celle attendue par l'AU ?
             rsResult = My.Component.PreInit.IsValidApplication()
-            If rsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.yes Then
+            If rsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return rsResult
             End If
 
             'On verifie que la boite de dialogue est bien fermé
             rsResult = My.Component.PreInit.IsDialogBoxClosed()
-            If rsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.yes Then
+            If rsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return rsResult
             End If
 
@@ -86,13 +86,13 @@ Friend Class AU7x6402
 
             'Initialisation des tâches communes de pré initialisation
             rsResult = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Paths)
-            If rsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.yes Then
+            If rsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return rsResult
             End If
 
             'Test si l'on utilise bien un compte exchange
             rsResult = My.Component.PreInit.isCorrectAccount
-            If rsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.yes Then
+            If rsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return rsResult
             End If
 
@@ -107,7 +107,7 @@ Friend Class AU7x6402
             commonTools.displayExplorer(OlDefaultFolders.olFolderInbox, OlWindowState.olMaximized)
 
             rsResult = My.Component.PreInit.FinalTasks
-            If rsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.yes Then
+            If rsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return rsResult
             End If
@@ -151,7 +151,7 @@ Friend Class AU7x6402
 
             'Initialisation dans la Class base de ce qui doit être traité pour toutes les classes filles
             rsResult = My.Component.Init.CommonTasks()
-            If rsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.yes Then
+            If rsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return rsResult
             End If
@@ -202,13 +202,13 @@ Friend Class AU7x6402
         Try
 
             rsResult = My.Component.InitComplete.CommonTasks
-            If rsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.yes Then
+            If rsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return rsResult
             End If
 
             rsResult = My.Component.InitComplete.FinalTasks
-            If rsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.yes Then
+            If rsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return rsResult
             End If
@@ -246,13 +246,13 @@ Friend Class AU7x6402
         Try
 
             rsResult = My.Component.PreTest.CommonTasks
-            If rsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.yes Then
+            If rsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return rsResult
             End If
 
             ' The test needs an explorer window, so PreTest stops here if there is none.
             rsResult = My.Component.PreTest.hasExplorer
-            If rsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.yes Then
+            If rsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return rsResult
             End If
 
@@ -262,7 +262,7 @@ Friend Class AU7x6402
             My.Component.ApplicationManager.Activate(False)
 
             rsResult = My.Component.PreTest.FinalTasks
-            If rsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.yes Then
+            If rsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rsResult
             End If
@@ -303,10 +303,10 @@ Friend Class AU7x6402
             ' With no account detected, the attempt is still scored (0, no-account message)
             ' and reported as ready rather than as a failure. This value is set in PreInit and
             ' again in PreTest.
-            If CType(pioResources, ResourceManager).DefaultStoreType = Common.enuAccountType.None Then
+            If CType(pioResources, ResourceManager).DefaultStoreType = Tools.Common.enuAccountType.None Then
                 result.Score = 0
                 result.Message = pioResources.GetStringValue("Html_Response_A_NotAccount")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.yes)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' A zero handle means no window matching the configured dialog names was found.
@@ -316,7 +316,7 @@ Friend Class AU7x6402
             If (hwndWindow.ToInt32 = 0) Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.yes)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' "#32770" is the standard Windows dialog class. The tab page is searched for
@@ -326,7 +326,7 @@ Friend Class AU7x6402
             If (hwndTabControl.ToInt32 = 0) Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.yes)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Full marks are given only when both the dialog and the requested tab were found.
@@ -347,7 +347,7 @@ Friend Class AU7x6402
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString, "Test")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.yes)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -365,13 +365,13 @@ Friend Class AU7x6402
         Try
 
             rsResult = My.Component.TestComplete.CommonTasks
-            If rsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.yes Then
+            If rsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' On retry, neither the registry nor the user parameters are restored, so the
                 ' next attempt runs with the settings PreInit prepared. Any other non-yes
                 ' state restores only the registry before returning. RestoreParamUser runs
                 ' only on the success path below.
-                If rsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.retry Then
+                If rsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     'Restitution des différentes valeurs de la base de registre modifiées lord du déroulement du test
                     My.Component.TestComplete.RestoreRegistryValues(userParams)
                 End If
@@ -436,14 +436,14 @@ Friend Class AU7x6402
         ''' Until PreInit or PreTest sets it, the account type reads as Exchange, so HtmlQuery
         ''' returns Html_Query.
         ''' </summary>
-        Private stateAccount As Common.enuAccountType = Common.enuAccountType.Exchange
+        Private stateAccount As Tools.Common.enuAccountType = Tools.Common.enuAccountType.Exchange
 
         Overrides ReadOnly Property HtmlQuery() As String
             Get
 
                 ' With no account, the question shown is the no-account variant, which matches
                 ' the no-account response in Test.
-                If DefaultStoreType = Common.enuAccountType.None Then
+                If DefaultStoreType = Tools.Common.enuAccountType.None Then
                     Return GetStringValue("Html_Query_NotAccount")
                 End If
 
@@ -452,11 +452,11 @@ Friend Class AU7x6402
         End Property
 
 
-        Public Property DefaultStoreType As Common.enuAccountType
+        Public Property DefaultStoreType As Tools.Common.enuAccountType
             Get
                 Return stateAccount
             End Get
-            Set(ByVal value As Common.enuAccountType)
+            Set(ByVal value As Tools.Common.enuAccountType)
                 stateAccount = value
             End Set
         End Property

@@ -58,17 +58,17 @@ Class AU7x6403
             ' Each check returns its non-Ready state at once, so later steps run only when
             ' every earlier check returned Ready.
             tmpReadyState = My.Component.PreInit.initAU(Resources)
-            If tmpReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If tmpReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Return tmpReadyState
             End If
 
             tmpReadyState = My.Component.PreInit.IsValidApplication
-            If tmpReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If tmpReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Return tmpReadyState
             End If
 
             tmpReadyState = My.Component.PreInit.IsDialogBoxClosed()
-            If tmpReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If tmpReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Return tmpReadyState
             End If
 
@@ -77,12 +77,12 @@ Class AU7x6403
 
             'appel de la gestion des tâches communes
             tmpReadyState = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Me.Paths)
-            If tmpReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If tmpReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Return tmpReadyState
             End If
 
             tmpReadyState = My.Component.PreInit.isCorrectAccount
-            If tmpReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If tmpReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Return tmpReadyState
             End If
 
@@ -103,7 +103,7 @@ Class AU7x6403
 
             'appel de la gestion des tâches finales
             tmpReadyState = My.Component.PreInit.FinalTasks()
-            If tmpReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If tmpReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, NameOf(PreInit))
                 Return tmpReadyState
             End If
@@ -141,7 +141,7 @@ Class AU7x6403
 
             'appel de la gestion des tâches communes
             tmpReadyState = My.Component.Init.CommonTasks()
-            If tmpReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If tmpReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, NameOf(Init))
                 Return tmpReadyState
             End If
@@ -191,7 +191,7 @@ Class AU7x6403
 
             'appel de la gestion des tâches communes
             tmpReadyState = My.Component.InitComplete.CommonTasks()
-            If tmpReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If tmpReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, NameOf(InitComplete))
                 Return tmpReadyState
             End If
@@ -203,7 +203,7 @@ Class AU7x6403
 
             'appel de la gestion des tâches finales
             tmpReadyState = My.Component.InitComplete.FinalTasks
-            If tmpReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If tmpReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, NameOf(InitComplete))
                 Return tmpReadyState
             End If
@@ -237,12 +237,12 @@ Class AU7x6403
 
             'appel de la gestion des tâches communes
             tmpReadyState = My.Component.PreTest.CommonTasks()
-            If tmpReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If tmpReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Return tmpReadyState
             End If
 
             tmpReadyState = My.Component.PreTest.hasExplorer()
-            If tmpReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If tmpReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Return tmpReadyState
             End If
 
@@ -260,7 +260,7 @@ Class AU7x6403
 
             'appel de la gestion des tâches finales
             tmpReadyState = My.Component.PreTest.FinalTasks()
-            If tmpReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If tmpReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, NameOf(PreTest))
                 Return tmpReadyState
             End If
@@ -302,7 +302,7 @@ Class AU7x6403
                 result.Score = 0
                 result.Message = CType(pioResources, ResourceManager).GetStringValue("Html_Response_A_NotExchangeOnline")
                 ' A score of 0 is still a normal outcome, so the state returned is Ready.
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.Ok)
             End If
 
             listNewOpenedShareItem = getListOfNewOpenedShareItem()
@@ -315,7 +315,7 @@ Class AU7x6403
 
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.Ok)
 
             End If
 
@@ -341,7 +341,7 @@ Class AU7x6403
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString, NameOf(Test))
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.Ok)
 
     End Function
 
@@ -358,11 +358,11 @@ Class AU7x6403
 
             'appel de la gestion des tâches communes
             tmpReadyState = My.Component.TestComplete.CommonTasks()
-            If tmpReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If tmpReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
 
                 ' On Syncing the state is returned without restoring the registry. Any other
                 ' non-Ready state restores it before returning.
-                If tmpReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Syncing Then
+                If tmpReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                     My.Component.TestComplete.RestoreRegistryValues(savedUserParameters)
                 End If
 

@@ -62,19 +62,19 @@ Class AU7x6404
         Try
             'Initialize components
             Dim currentState = My.Component.PreInit.initAU(Resources)
-            If currentState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If currentState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return currentState
             End If
 
             'Check if application is good version
             currentState = My.Component.PreInit.IsValidApplication()
-            If currentState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If currentState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return currentState
             End If
 
             'Check DialogBox is hidden
             currentState = My.Component.PreInit.IsDialogBoxClosed()
-            If currentState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If currentState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return currentState
             End If
 
@@ -83,13 +83,13 @@ Class AU7x6404
 
             'Do common tasks (Create jalralor folder)
             currentState = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Paths)
-            If currentState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If currentState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return currentState
             End If
 
             'Check exist account exercise in Outlook
             currentState = My.Component.PreInit.isCorrectAccount()
-            If currentState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If currentState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return currentState
             End If
 
@@ -101,7 +101,7 @@ Class AU7x6404
 
             'Do specific tasks
             currentState = My.Component.PreInit.FinalTasks()
-            If currentState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If currentState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return currentState
             End If
@@ -131,7 +131,7 @@ Class AU7x6404
         Try
             'Do specific tasks
             Dim currentState = My.Component.Init.CommonTasks()
-            If currentState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If currentState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
                 Return currentState
             End If
@@ -177,14 +177,14 @@ Class AU7x6404
         Try
             'Do common tasks
             Dim currentState = My.Component.InitComplete.CommonTasks()
-            If currentState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If currentState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return currentState
             End If
 
             'Do specific tasks
             currentState = My.Component.InitComplete.FinalTasks()
-            If currentState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If currentState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return currentState
             End If
@@ -212,7 +212,7 @@ Class AU7x6404
         Try
             'Do common tasks
             Dim currentState = My.Component.PreTest.CommonTasks()
-            If currentState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If currentState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return currentState
             End If
 
@@ -220,7 +220,7 @@ Class AU7x6404
             currentState = My.Component.PreTest.hasExplorer()
             ' The application is activated only after both the common tasks and the explorer
             ' check returned Ready.
-            If currentState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If currentState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return currentState
             End If
 
@@ -229,7 +229,7 @@ Class AU7x6404
 
             'Do final tasks
             currentState = My.Component.PreTest.FinalTasks()
-            If currentState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If currentState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return currentState
             End If
@@ -266,7 +266,7 @@ Class AU7x6404
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
                 ' Ready is returned for both a failed and a passed answer, so the outcome is
                 ' carried only by result.
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
             result.Score = 100
             result.Message = My.Component.Resources.AuResources.HtmlWellDone
@@ -285,7 +285,7 @@ Class AU7x6404
         TraceHelp.FinTrace(Me.GetType().ToString(), "Test")
 
         'Return Ready -> all is well
-        Return New ReadyState(ReadyState.EnuReadyState.Ready)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
     End Function
 
 
@@ -300,8 +300,8 @@ Class AU7x6404
             ' On a state other than Ready, only the registry values are restored, and on
             ' Cancel nothing is restored. User parameters and final tasks are skipped in both
             ' cases.
-            If currentState.ReadyState <> ReadyState.EnuReadyState.Ready Then
-                If currentState.ReadyState <> ReadyState.EnuReadyState.Cancel Then
+            If currentState.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                If currentState.ReadyState <> ReadyState.EnuReadyState.Ko Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
                 Return currentState

@@ -99,17 +99,17 @@ Friend Class AU7x6405
             Dim tmpReadyState As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
 
             tmpReadyState = My.Component.PreInit.initAU(Resources)
-            If tmpReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.NoError Then
+            If tmpReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Return tmpReadyState
             End If
 
             tmpReadyState = My.Component.PreInit.IsValidApplication()
-            If tmpReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.NoError Then
+            If tmpReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Return tmpReadyState
             End If
 
             tmpReadyState = My.Component.PreInit.IsDialogBoxClosed()
-            If tmpReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.NoError Then
+            If tmpReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Return tmpReadyState
             End If
 
@@ -118,12 +118,12 @@ Friend Class AU7x6405
             My.Component.PreInit.SaveRegistryValues(userParams)
 
             tmpReadyState = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Paths)
-            If tmpReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.NoError Then
+            If tmpReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Return tmpReadyState
             End If
 
             tmpReadyState = My.Component.PreInit.isCorrectAccount()
-            If tmpReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.NoError Then
+            If tmpReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Return tmpReadyState
             End If
             ' The account type chosen here decides which HtmlQuery text the learner sees. PreTest
@@ -131,10 +131,10 @@ Friend Class AU7x6405
             CType(Me.pioResources, ResourceManager).DefaultStoreType = commonTools.getCurrentAccountType
             My.Component.PreInit.SaveParamUser(userParams)
 
-            commonTools.displayExplorer(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderInbox, Microsoft.Office.Interop.Outlook.OlWindowState.olMaximizedWindow)
+            commonTools.displayExplorer(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderInbox, Microsoft.Office.Interop.Outlook.OlWindowState.olMaximized)
 
             tmpReadyState = My.Component.PreInit.FinalTasks()
-            If tmpReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.NoError Then
+            If tmpReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return tmpReadyState
             End If
@@ -169,7 +169,7 @@ Friend Class AU7x6405
         Try
 
             Dim tmpReadyState = My.Component.Init.CommonTasks()
-            If tmpReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.NoError Then
+            If tmpReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "Init")
                 Return tmpReadyState
             End If
@@ -217,7 +217,7 @@ Friend Class AU7x6405
 
         Try
             Dim tmpReadyState = My.Component.InitComplete.CommonTasks()
-            If tmpReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.NoError Then
+            If tmpReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "InitComplete")
                 Return tmpReadyState
             End If
@@ -242,7 +242,7 @@ Friend Class AU7x6405
             commonTools.emptyTheFolder(Paths.Workingfolder)
 
             tmpReadyState = My.Component.InitComplete.FinalTasks()
-            If tmpReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.NoError Then
+            If tmpReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "InitComplete")
                 Return tmpReadyState
             End If
@@ -276,19 +276,19 @@ Friend Class AU7x6405
 
         Try
             Dim tmpReadyState = My.Component.PreTest.CommonTasks()
-            If tmpReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.NoError Then
+            If tmpReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Return tmpReadyState
             End If
 
             tmpReadyState = My.Component.PreTest.hasExplorer()
-            If tmpReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.NoError Then
+            If tmpReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Return tmpReadyState
             End If
 
             mailItem = commonTools.getObjectTaggedFromInspector("mail-11", Microsoft.Office.Interop.Outlook.OlItemType.olMailItem)
 
             tmpReadyState = My.Component.PreTest.isObjectOpened(mailItem)
-            If tmpReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.NoError Then
+            If tmpReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Return tmpReadyState
             End If
             ' Get the default Store (PST, Exchange)
@@ -297,7 +297,7 @@ Friend Class AU7x6405
             My.Component.ApplicationManager.Activate(False)
 
             tmpReadyState = My.Component.PreTest.FinalTasks()
-            If tmpReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.NoError Then
+            If tmpReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return tmpReadyState
             End If
@@ -335,14 +335,14 @@ Friend Class AU7x6405
             If CType(Me.pioResources, ResourceManager).DefaultStoreType = Tools.Common.enuAccountType.None Then
                 result.Score = 0
                 result.Message = Me.pioResources.GetStringValue("Html_Response_A_NotAccount")
-                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.NoError)
+                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok)
             End If
 
             Dim listHwndMail = getListHwndMail()
             If listHwndMail.Count = 0 Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
-                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.NoError)
+                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok)
             End If
 
             ' The body is checked only in messages that passed the From button check. A changed
@@ -352,7 +352,7 @@ Friend Class AU7x6405
             If mailModified Is Nothing Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
-                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.NoError)
+                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok)
             End If
 
             ' The helpers above leave focus on whichever tagged inspector was activated last, so
@@ -375,7 +375,7 @@ Friend Class AU7x6405
         End Try
 
         TraceHelp.FinTrace(Me.GetType().ToString, "Test")
-        Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.NoError)
+        Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok)
     End Function
 #End Region
 
@@ -390,15 +390,15 @@ Friend Class AU7x6405
 
         Try
             Dim tmpReadyState = My.Component.TestComplete.CommonTasks()
-            If tmpReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.NoError Then
-                If tmpReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.ErrorPreventatively Then
+            If tmpReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
+                If tmpReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                     My.Component.TestComplete.RestoreRegistryValues(userParams)
                 End If
                 Return tmpReadyState
             End If
 
             Dim listHwndInspectors = getListHwndInspectors()
-            For Each data In listHwndInspectors
+            For Each data As Object In listHwndInspectors
                 If commonTools.isInspectorOpened(DirectCast(DirectCast(data, Array).GetValue(1), Microsoft.Office.Interop.Outlook.MailItem).GetInspector) Then
                     ' olDiscard closes each tagged inspector without saving the learner's edits
                     ' and without a save prompt.
@@ -504,7 +504,7 @@ Friend Class AU7x6405
         Try
             listHwndInspector = getListHwndInspectors()
 
-            For Each data In listHwndInspector
+            For Each data As Object In listHwndInspector
                 ' Find the window classname = "AfxWndW" of the mailitem
                 Dim cpt = 1
                 ' Each level is retried up to 30 times with a 100 ms sleep after every miss, so
@@ -600,7 +600,7 @@ Friend Class AU7x6405
         TraceHelp.DebutTrace(Me.GetType().ToString, "getMailModified")
 
         Try
-            For Each data In list
+            For Each data As Object In list
                 mailItem = DirectCast(data, Array).GetValue(1)
                 If mailItem.Body <> initBodyMail Then Return mailItem
             Next

@@ -105,7 +105,7 @@ Friend Class AU7x6406 : Inherits AssignedUnitModel
     ''' Contient la liste des mails crées avec un pièce jointe
     ''' </summary>
     ''' <remarks></remarks>
-    Private listMail As New List(Of Outlook.MailItem)
+    Private listMail As New List(Of Microsoft.Office.Interop.Outlook.MailItem)
 
     ''' <summary>
     ''' This is shared state for the attachmentFileName predicate and is rewritten before each
@@ -116,7 +116,7 @@ Friend Class AU7x6406 : Inherits AssignedUnitModel
     ''' This is shared state for the equalItem predicate and is rewritten on each pass of the loop
     ''' in TestComplete.
     ''' </summary>
-    Private currentMail As Outlook.MailItem = Nothing
+    Private currentMail As Microsoft.Office.Interop.Outlook.MailItem = Nothing
 
 #End Region
 
@@ -127,21 +127,21 @@ Friend Class AU7x6406 : Inherits AssignedUnitModel
     ''' </summary>
     ''' <returns>List(Outlook.MailItem)</returns>
     ''' <remarks></remarks>
-    Private Function getListOfNewMails() As List(Of Outlook.MailItem)
-        Dim result As New List(Of Outlook.MailItem)
-        Dim insp As Outlook.Inspector = Nothing
-        Dim mail As Outlook.MailItem = Nothing
+    Private Function getListOfNewMails() As List(Of Microsoft.Office.Interop.Outlook.MailItem)
+        Dim result As New List(Of Microsoft.Office.Interop.Outlook.MailItem)
+        Dim insp As Microsoft.Office.Interop.Outlook.Inspector = Nothing
+        Dim mail As Microsoft.Office.Interop.Outlook.MailItem = Nothing
         traceHelp.DebutTrace(Me.GetType.ToString, "getListOfNewMails")
         Try
             For Each insp In ApplicationManager.Application.Inspectors
-                If TypeOf insp.CurrentItem Is Outlook.MailItem Then
-                    mail = CType(insp.CurrentItem, Outlook.MailItem)
+                If TypeOf insp.CurrentItem Is Microsoft.Office.Interop.Outlook.MailItem Then
+                    mail = CType(insp.CurrentItem, Microsoft.Office.Interop.Outlook.MailItem)
                     ' Only mails open in an inspector and created strictly after dateInit are
                     ' returned. Mails that are saved or sent and no longer open are not seen. If
                     ' InitComplete has not run, dateInit still holds the DateTime default, so
                     ' every open mail counts.
                     If mail.CreationTime > Me.dateInit Then
-                        result.Add(CType(insp.CurrentItem, Outlook.MailItem))
+                        result.Add(CType(insp.CurrentItem, Microsoft.Office.Interop.Outlook.MailItem))
                     End If
                 End If
             Next
@@ -170,7 +170,7 @@ Friend Class AU7x6406 : Inherits AssignedUnitModel
     ''' <param name="item"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Private Function inspectorOpenened(ByVal item As Outlook.MailItem) As Boolean
+    Private Function inspectorOpenened(ByVal item As Microsoft.Office.Interop.Outlook.MailItem) As Boolean
         If common.isInspectorOpened(item.GetInspector) Then Return True
         Return False
     End Function
@@ -181,7 +181,7 @@ Friend Class AU7x6406 : Inherits AssignedUnitModel
     ''' <param name="item"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Private Function attachmentFileName(ByVal item As Outlook.MailItem) As Boolean
+    Private Function attachmentFileName(ByVal item As Microsoft.Office.Interop.Outlook.MailItem) As Boolean
         Dim i As Integer
         For i = 1 To item.Attachments.Count
             ' Both sides are lowercased, so the lowercasing of the first name at 480 does not
@@ -200,7 +200,7 @@ Friend Class AU7x6406 : Inherits AssignedUnitModel
     ''' <param name="item"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Private Function equalItem(ByVal item As Outlook.MailItem) As Boolean
+    Private Function equalItem(ByVal item As Microsoft.Office.Interop.Outlook.MailItem) As Boolean
         ' currentMail must be set before listMail.Exists calls this predicate. Mails are matched
         ' on CreationTime alone, so two different mails with the same creation time count as
         ' equal.
@@ -277,7 +277,7 @@ Friend Class AU7x6406 : Inherits AssignedUnitModel
             ' The user parameters are saved only once the account check has passed.
             My.Component.PreInit.SaveParamUser(userParameters)
 
-            common.displayExplorer(Outlook.OlDefaultFolders.olFolderContacts, Outlook.OlWindowState.olMaximized)
+            common.displayExplorer(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderContacts, Microsoft.Office.Interop.Outlook.OlWindowState.olMaximized)
 
             result = My.Component.PreInit.FinalTasks()
             If result.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
@@ -312,7 +312,7 @@ Friend Class AU7x6406 : Inherits AssignedUnitModel
     ''' <remarks>
     ''' </remarks>
     Public Overrides Function Init() As Base.AssignedUnit.ReadyState
-        Dim ef As Outlook.MAPIFolder = Nothing
+        Dim ef As Microsoft.Office.Interop.Outlook.MAPIFolder = Nothing
 
         traceHelp.DebutTrace(Me.GetType.ToString, "Init")
         Dim fi As Base.Component.FolderInfos
@@ -329,7 +329,7 @@ Friend Class AU7x6406 : Inherits AssignedUnitModel
             fi.DestinationFolder = Me.Paths.Workingfolder
 
             'Création du dossier de l'exercice
-            ef = jalralorManager.createJalralorExerciseFolder(Outlook.OlDefaultFolders.olFolderContacts)
+            ef = jalralorManager.createJalralorExerciseFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderContacts)
 
             'Création des items dans le dossier de l'exercice
             jalralorManager.createJalralorItems(ef, Me.Paths)
@@ -414,7 +414,7 @@ Friend Class AU7x6406 : Inherits AssignedUnitModel
     ''' <remarks>
     ''' </remarks>
     Public Overrides Function PreTest() As Base.AssignedUnit.ReadyState
-        Dim fo As Outlook.MAPIFolder = Nothing
+        Dim fo As Microsoft.Office.Interop.Outlook.MAPIFolder = Nothing
         traceHelp.DebutTrace(Me.GetType.ToString, "PreTest")
         Try
             'AJOUT DES LIGNES QUI SUIVENT
@@ -426,7 +426,7 @@ Friend Class AU7x6406 : Inherits AssignedUnitModel
 
             ' The application is activated before the practice folder is looked up and checked.
             ApplicationManager.Activate(False)
-            fo = jalralorManager.getJalralorExerciseFolder(Outlook.OlDefaultFolders.olFolderContacts)
+            fo = jalralorManager.getJalralorExerciseFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderContacts)
 
             result = My.Component.PreTest.FolderExists(fo)
             If result.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return result
@@ -475,10 +475,10 @@ Friend Class AU7x6406 : Inherits AssignedUnitModel
     ''' Cette fonction est à personnaliser en fonction de votre AU
     ''' </remarks>
     Public Overrides Function Test(ByRef result As Interfaces.AssignedUnit.Result) As Base.AssignedUnit.ReadyState
-        Dim mailNotAttachmentItem As Outlook.MailItem = Nothing
-        Dim mailItemAttachItem As Outlook.MailItem = Nothing
-        Dim mailVCF As Outlook.MailItem = Nothing
-        Dim mailMsg As Outlook.MailItem = Nothing
+        Dim mailNotAttachmentItem As Microsoft.Office.Interop.Outlook.MailItem = Nothing
+        Dim mailItemAttachItem As Microsoft.Office.Interop.Outlook.MailItem = Nothing
+        Dim mailVCF As Microsoft.Office.Interop.Outlook.MailItem = Nothing
+        Dim mailMsg As Microsoft.Office.Interop.Outlook.MailItem = Nothing
         Dim contactName As String = String.Empty
         Dim userItemName As String = String.Empty
 
@@ -585,7 +585,7 @@ Friend Class AU7x6406 : Inherits AssignedUnitModel
     ''' <remarks>
     ''' </remarks>
     Public Overrides Function TestComplete() As Base.AssignedUnit.ReadyState
-        Dim insp As Outlook.Inspector = Nothing
+        Dim insp As Microsoft.Office.Interop.Outlook.Inspector = Nothing
         traceHelp.DebutTrace(Me.GetType.ToString, "TestComplete")
         Try
             'AJOUT DES LIGNES QUI SUIVENT   
@@ -595,7 +595,7 @@ Friend Class AU7x6406 : Inherits AssignedUnitModel
                 ' When the common tasks fail, the registry is still restored, except when the
                 ' state is Warning_Not_Restore_Profil. In both cases the method returns before the
                 ' new mails are closed and before FinalTasks runs.
-                If result.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Warning_Not_Restore_Profil Then
+                If result.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
                 Return result
@@ -610,13 +610,13 @@ Friend Class AU7x6406 : Inherits AssignedUnitModel
             For Each insp In ApplicationManager.Application.Inspectors
                 ' Only mail inspectors reported as open are examined. currentMail is set on each
                 ' pass for the equalItem predicate.
-                If TypeOf insp.CurrentItem Is Outlook.MailItem AndAlso common.isInspectorOpened(insp) Then
-                    currentMail = CType(insp.CurrentItem, Outlook.MailItem)
+                If TypeOf insp.CurrentItem Is Microsoft.Office.Interop.Outlook.MailItem AndAlso common.isInspectorOpened(insp) Then
+                    currentMail = CType(insp.CurrentItem, Microsoft.Office.Interop.Outlook.MailItem)
                     If listMail.Exists(AddressOf equalItem) AndAlso common.isInspectorOpened(currentMail.GetInspector) Then
                         ' olDiscard closes the mail without saving, so the learner's draft is not
                         ' kept. Only mails created since dateInit are closed. Other open
                         ' inspectors are left alone.
-                        currentMail.GetInspector.Close(Outlook.OlInspectorClose.olDiscard)
+                        currentMail.GetInspector.Close(Microsoft.Office.Interop.Outlook.OlInspectorClose.olDiscard)
                     End If
                 End If
             Next

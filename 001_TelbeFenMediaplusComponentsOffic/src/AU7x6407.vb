@@ -123,7 +123,7 @@ Partial Friend Class AU7x6407
             'Chargement des ressources localisées
             '****************************************************************************
             sTache = My.Component.PreInit.initAU(Me.Resources)
-            If sTache.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If sTache.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return sTache
             End If
 
@@ -131,7 +131,7 @@ Partial Friend Class AU7x6407
             'Test si l'Application est adéquat
             '****************************************************************************
             sTache = My.Component.PreInit.IsValidApplication()
-            If sTache.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If sTache.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return sTache
             End If
 
@@ -139,7 +139,7 @@ Partial Friend Class AU7x6407
             'Fermeture de la Boite de dialogue
             '****************************************************************************
             sTache = My.Component.PreInit.IsDialogBoxClosed()
-            If sTache.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If sTache.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return sTache
             End If
 
@@ -152,7 +152,7 @@ Partial Friend Class AU7x6407
             'Réalisation des tâches communes
             '****************************************************************************
             sTache = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Me.Paths)
-            If sTache.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If sTache.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return sTache
             End If
 
@@ -160,7 +160,7 @@ Partial Friend Class AU7x6407
             'Test si le compte est ok
             '****************************************************************************
             sTache = My.Component.PreInit.isCorrectAccount()
-            If sTache.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If sTache.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return sTache
             End If
 
@@ -183,7 +183,7 @@ Partial Friend Class AU7x6407
             'Réalisation des tâches finales
             '****************************************************************************
             sTache = My.Component.PreInit.FinalTasks()
-            If sTache.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If sTache.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return sTache
             End If
@@ -222,7 +222,7 @@ Partial Friend Class AU7x6407
             'Réalisation des tâches communes
             '****************************************************************************
             sTache = My.Component.Init.CommonTasks()
-            If sTache.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If sTache.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return sTache
             End If
@@ -297,7 +297,7 @@ Partial Friend Class AU7x6407
             'Réalisation des tâches communes
             '****************************************************************************
             sTache = My.Component.InitComplete.CommonTasks()
-            If sTache.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If sTache.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return sTache
             End If
@@ -311,7 +311,7 @@ Partial Friend Class AU7x6407
             'Réalisation des tâches finales
             '****************************************************************************
             sTache = My.Component.InitComplete.FinalTasks()
-            If sTache.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If sTache.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return sTache
             End If
@@ -350,7 +350,7 @@ Partial Friend Class AU7x6407
             'Réalisation des tâches communes
             '****************************************************************************
             sTache = My.Component.PreTest.CommonTasks()
-            If sTache.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If sTache.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return sTache
             End If
 
@@ -358,7 +358,7 @@ Partial Friend Class AU7x6407
             'Teste si outlook est visible
             '*****************************************************************************
             sTache = My.Component.PreTest.hasExplorer()
-            If sTache.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If sTache.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return sTache
             End If
 
@@ -373,7 +373,7 @@ Partial Friend Class AU7x6407
             sTache = My.Component.PreTest.hasCorrectExplorer(My.Component.ApplicationManager.Application.ActiveExplorer, Microsoft.Office.Interop.Outlook.OlItemType.olAppointmentItem)
             ' The active folder must hold appointment items; otherwise the attempt is stopped
             ' before scoring.
-            If sTache.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If sTache.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return sTache
             End If
 
@@ -386,7 +386,7 @@ Partial Friend Class AU7x6407
             'Réalisation des tâches finales
             '****************************************************************************
             sTache = My.Component.PreTest.FinalTasks()
-            If sTache.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If sTache.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return sTache
             End If
@@ -431,7 +431,7 @@ Partial Friend Class AU7x6407
             If Not (DirectCast(Me.pioResources, ResourceManager).isGroupCalendarEnabled) Then
                 result.Score = 0
                 result.Message = Me.pioResources.GetStringValue("Html_Response_A_GroupCalendarNotEnabled")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             '****************************************************************************
@@ -442,7 +442,7 @@ Partial Friend Class AU7x6407
             If jalralorCalendarGroup Is Nothing Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             '*****************************************************************************
@@ -451,7 +451,7 @@ Partial Friend Class AU7x6407
             If Not (hasCorrectContacts(jalralorCalendarGroup)) Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
 
@@ -474,7 +474,7 @@ Partial Friend Class AU7x6407
         End Try
 
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test")
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 #End Region
 
@@ -497,8 +497,8 @@ Partial Friend Class AU7x6407
             sTache = My.Component.TestComplete.CommonTasks()
             ' On a failure other than NonBlockingError, registry values are still restored
             ' before returning. On NonBlockingError, nothing is restored here.
-            If sTache.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
-                If sTache.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.NonBlockingError Then
+            If sTache.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If sTache.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
                 Return sTache
@@ -598,6 +598,34 @@ Partial Friend Class AU7x6407
             Throw [myEx]
         End Try
 
+    End Function
+
+    ''' <summary>
+    ''' The exercise calendar group (named JALRALOR) among the groups of the calendar module of the
+    ''' navigation pane, Nothing when the learner has not created it.
+    ''' </summary>
+    Private Function getJalralorCalendarGroup() As NavigationGroup
+        Tools.TraceHelp.DebutTrace(Me.GetType.ToString, "getJalralorCalendarGroup")
+        Try
+            Dim calendarModule As NavigationModule = My.Component.ApplicationManager.Application.ActiveExplorer.NavigationPane.Modules.GetNavigationModule(OlNavigationModuleType.olModuleCalendar)
+            For Each group As NavigationGroup In calendarModule.NavigationGroups
+                If group.Name.ToLower = "jalralor" Then
+                    Tools.TraceHelp.FinTrace(Me.GetType.ToString, "getJalralorCalendarGroup")
+                    Return group
+                End If
+            Next
+        Catch ex As Exceptions.WindowsApplicationException
+            Tools.TraceHelp.FinTrace(Me.GetType.ToString, "getJalralorCalendarGroup")
+            Throw
+        Catch ex As Exception
+            Dim myEx As New Exceptions.WindowsApplicationException("Une erreur est survenue durant la recherche du groupe de calendriers de la classe : " + Me.GetType.ToString, ex)
+            myEx.ErrorNumber = enuExceptionNumber.AU7x6407_getJalralorCalendarGroup_Error
+            Trace.TraceError("Error : " & [myEx].ToString)
+            Tools.TraceHelp.FinTrace(Me.GetType.ToString, "getJalralorCalendarGroup")
+            Throw [myEx]
+        End Try
+        Tools.TraceHelp.FinTrace(Me.GetType.ToString, "getJalralorCalendarGroup")
+        Return Nothing
     End Function
 
     ''' <summary>

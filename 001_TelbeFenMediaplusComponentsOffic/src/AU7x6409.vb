@@ -23,7 +23,7 @@ Friend Class AU7x6409
     '*  Déclaration des variables
     Private userParameters As New UserParameters
     Private jalralorManager As New JalralorFolderManager
-    Private common As New Common
+    Private common As New Tools.Common
     Private dialogBox As New DialogBox
 
     Public Overrides ReadOnly Property Guid() As System.Guid
@@ -47,18 +47,18 @@ Friend Class AU7x6409
         Try
             Dim ret As ReadyState
             ret = My.Component.PreInit.initAU(Resources)
-            If ret.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return ret
             End If
 
             ret = My.Component.PreInit.IsValidApplication()
-            If ret.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return ret
             End If
 
             'Vérification que la boite de dialogue est fermée
             ret = My.Component.PreInit.IsDialogBoxClosed
-            If ret.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return ret
             End If
 
@@ -67,13 +67,13 @@ Friend Class AU7x6409
 
             'Lancement des opérations de Pre-init communes
             ret = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Paths)
-            If ret.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return ret
             End If
 
             'Verification du compte utilisé
             ret = My.Component.PreInit.isCorrectAccount
-            If ret.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return ret
             End If
 
@@ -88,7 +88,7 @@ Friend Class AU7x6409
             'Lancement des opérations de final init communes
             '-------------------------------------------------------------------------------------------------------------------------------------------------
             ret = My.Component.PreInit.FinalTasks()
-            If ret.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return ret
             End If
@@ -122,7 +122,7 @@ Friend Class AU7x6409
             Dim ret As ReadyState
             'Lancement des opérations d'init communes
             ret = My.Component.Init.CommonTasks
-            If ret.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return ret
             End If
@@ -176,7 +176,7 @@ Friend Class AU7x6409
             Dim ret As ReadyState
             'Lancement des opérations d'initcomplete communes
             ret = My.Component.InitComplete.CommonTasks
-            If ret.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return ret
             End If
@@ -201,7 +201,7 @@ Friend Class AU7x6409
 
             'Lancement des opérations de final initcomplete communes
             ret = My.Component.InitComplete.FinalTasks()
-            If ret.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return ret
             End If
@@ -228,13 +228,13 @@ Friend Class AU7x6409
             Dim ret As ReadyState
             'Lancement des opérations de Pre-test communes
             ret = My.Component.PreTest.CommonTasks
-            If ret.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return ret
             End If
 
             'Verification que l'Explorateur est toujours présent
             ret = My.Component.PreTest.hasExplorer
-            If ret.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return ret
             End If
 
@@ -243,13 +243,13 @@ Friend Class AU7x6409
             ' Test and TestComplete both fetch this same folder again, so its absence is
             ' reported here as a not-ready state instead of failing later.
             ret = My.Component.PreTest.FolderExists(oFolder)
-            If ret.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return ret
             End If
 
             'Verification que l'item 9 est toujours présent
             ret = My.Component.PreTest.hasCorrectItemInFolder("contact-9", oFolder, True)
-            If ret.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return ret
             End If
             ' The application is activated only after the explorer, folder and contact checks
@@ -257,7 +257,7 @@ Friend Class AU7x6409
             My.Component.ApplicationManager.Activate(False)
             'Lancement des opérations de final pretest communes
             ret = My.Component.PreTest.FinalTasks
-            If ret.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ret
             End If
@@ -321,13 +321,13 @@ Friend Class AU7x6409
             If contientImage = False And objetFichier.HasPicture = False Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             If objetFichier.HasPicture = True Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             result.Score = 100
@@ -345,7 +345,7 @@ Friend Class AU7x6409
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "Test")
         '-------------------------------------------------------------------------------------------------------------------------------------------------
-        Return New ReadyState(ReadyState.EnuReadyState.Ready)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
     End Function 'Test
     '********************************************************************************************************************************************************************************************
     Public Overrides Function TestComplete() As AssignedUnit.ReadyState
@@ -355,11 +355,11 @@ Friend Class AU7x6409
             Dim ret As ReadyState
             'Lancement des opérations de Post-test communes
             ret = My.Component.TestComplete.CommonTasks
-            If ret.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' A Verifying state returns without restoring anything. Any other not-ready
                 ' state still restores the registry keys saved in PreInit, but not the user
                 ' parameters or the exercise folder view.
-                If ret.ReadyState <> ReadyState.EnuReadyState.Verifying Then
+                If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
                     'Restauration des clés de Registre
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If

@@ -132,23 +132,23 @@ Friend Class AU7x6410
             '******************************
             ' initAU must to be call first
             Dim res As ReadyState = My.Component.PreInit.initAU(Resources)
-            If res.ReadyState <> ReadyState.EnuReadyState.IsReady Then Return res
+            If res.ReadyState <> ReadyState.EnuReadyState.Ok Then Return res
 
             res = My.Component.PreInit.IsValidApplication
-            If res.ReadyState <> ReadyState.EnuReadyState.IsReady Then Return res
+            If res.ReadyState <> ReadyState.EnuReadyState.Ok Then Return res
 
             res = My.Component.PreInit.IsDialogBoxClosed
-            If res.ReadyState <> ReadyState.EnuReadyState.IsReady Then Return res
+            If res.ReadyState <> ReadyState.EnuReadyState.Ok Then Return res
 
             ' Registry values saved here are put back in TestComplete, on normal completion
             ' and on any not-ready state other than Breaked.
             My.Component.PreInit.SaveRegistryValues(userParameters)
 
             res = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Paths)
-            If res.ReadyState <> ReadyState.EnuReadyState.IsReady Then Return res
+            If res.ReadyState <> ReadyState.EnuReadyState.Ok Then Return res
 
             res = My.Component.PreInit.isCorrectAccount()
-            If res.ReadyState <> ReadyState.EnuReadyState.IsReady Then Return res
+            If res.ReadyState <> ReadyState.EnuReadyState.Ok Then Return res
 
             ' Saved after the account check passes. TestComplete restores these parameters.
             My.Component.PreInit.SaveParamUser(userParameters)
@@ -160,7 +160,7 @@ Friend Class AU7x6410
             'Gestion des tâches communes
             '******************************
             res = My.Component.PreInit.FinalTasks
-            If res.ReadyState <> ReadyState.EnuReadyState.IsReady Then
+            If res.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return res
             End If
@@ -205,7 +205,7 @@ Friend Class AU7x6410
             'Gestion des tâches communes
             '******************************
             Dim res As ReadyState = My.Component.Init.CommonTasks()
-            If res.ReadyState <> ReadyState.EnuReadyState.IsReady Then
+            If res.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return res
             End If
@@ -258,7 +258,7 @@ Friend Class AU7x6410
             'Gestion des tâches communes
             '******************************
             Dim res As ReadyState = My.Component.InitComplete.CommonTasks()
-            If res.ReadyState <> ReadyState.EnuReadyState.IsReady Then
+            If res.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return res
             End If
@@ -284,7 +284,7 @@ Friend Class AU7x6410
             'Gestion des tâches de post-activation
             '******************************
             res = My.Component.InitComplete.FinalTasks()
-            If res.ReadyState <> ReadyState.EnuReadyState.IsReady Then
+            If res.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return res
             End If
@@ -322,39 +322,39 @@ Friend Class AU7x6410
             'Gestion des tâches communes
             '******************************
             Dim res As ReadyState = My.Component.PreTest.CommonTasks()
-            If res.ReadyState <> ReadyState.EnuReadyState.IsReady Then Return res
+            If res.ReadyState <> ReadyState.EnuReadyState.Ok Then Return res
             res = My.Component.PreTest.hasExplorer
-            If res.ReadyState <> ReadyState.EnuReadyState.IsReady Then Return res
+            If res.ReadyState <> ReadyState.EnuReadyState.Ok Then Return res
 
             ' The client is activated before its explorer is checked.
             My.Component.ApplicationManager.Activate(False)
 
             res = My.Component.PreTest.hasCorrectExplorer(My.Component.ApplicationManager.Application.ActiveExplorer, OlItemType.olMailItem)
-            If res.ReadyState <> ReadyState.EnuReadyState.IsReady Then Return res
+            If res.ReadyState <> ReadyState.EnuReadyState.Ok Then Return res
 
             jalralorFolder = jalralorManager.getJalralorExerciseFolder(OlDefaultFolders.olFolderInbox)
 
             res = My.Component.PreTest.FolderExists(jalralorFolder)
-            If res.ReadyState <> ReadyState.EnuReadyState.IsReady Then Return res
+            If res.ReadyState <> ReadyState.EnuReadyState.Ok Then Return res
 
             res = My.Component.PreTest.isFolderActive(jalralorFolder)
-            If res.ReadyState <> ReadyState.EnuReadyState.IsReady Then Return res
+            If res.ReadyState <> ReadyState.EnuReadyState.Ok Then Return res
 
             ' PreTest requires the exercise folder to be active with the JALRALOR table view.
             res = My.Component.PreTest.isCurrentViewActive("JALRALOR", OlViewType.olTableView, jalralorFolder)
-            If res.ReadyState <> ReadyState.EnuReadyState.IsReady Then Return res
+            If res.ReadyState <> ReadyState.EnuReadyState.Ok Then Return res
 
             ' The four entry IDs stored by createJalralorItems410 are passed to the element
             ' check.
             res = My.Component.PreTest.is410Correctelements(idMail1, idMail2, idMailSent1, idMailSent2, jalralorFolder)
-            If res.ReadyState <> ReadyState.EnuReadyState.IsReady Then Return res
+            If res.ReadyState <> ReadyState.EnuReadyState.Ok Then Return res
 
             ' Read the command state again just before Test, so the score reflects the
             ' explorer as it is now and not the value seen during InitComplete.
             CType(pioResources, ResourceManager).isConversationsEnabled = My.Component.ApplicationManager.Application.ActiveExplorer().CommandBars.GetEnabledMso("ShowInConversations")
 
             res = My.Component.PreTest.FinalTasks()
-            If res.ReadyState <> ReadyState.EnuReadyState.IsReady Then
+            If res.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 'Sortie de la fonction
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return res
@@ -398,7 +398,7 @@ Friend Class AU7x6410
             If (CType(pioResources, ResourceManager)).isConversationsEnabled = False Then
                 result.Score = 0
                 result.Message = pioResources.GetStringValue("Html_Response_A_ConversationsNotEnabled")
-                Return New ReadyState(ReadyState.EnuReadyState.IsReady)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' The order sets the feedback: conversation view must be on before the expand
@@ -406,13 +406,13 @@ Friend Class AU7x6410
             If My.Component.ApplicationManager.Application.ActiveExplorer().CommandBars.GetPressedMso("ShowInConversations") = False Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
-                Return New ReadyState(ReadyState.EnuReadyState.IsReady)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             If My.Component.ApplicationManager.Application.ActiveExplorer().CommandBars.GetPressedMso("AlwaysExpandConversations") = False Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
-                Return New ReadyState(ReadyState.EnuReadyState.IsReady)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
 
@@ -437,7 +437,7 @@ Friend Class AU7x6410
 
         'Sortie de la fonction
         TraceHelp.FinTrace(Me.GetType.ToString, "Test")
-        Return New ReadyState(ReadyState.EnuReadyState.IsReady)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
     End Function
 
     ''' <summary>
@@ -455,8 +455,8 @@ Friend Class AU7x6410
             Dim res As ReadyState = My.Component.TestComplete.CommonTasks()
             ' When the common tasks are not ready, no cleanup runs. The registry values are
             ' still restored, except when the state is Breaked.
-            If res.ReadyState <> ReadyState.EnuReadyState.IsReady Then
-                If res.ReadyState <> ReadyState.EnuReadyState.Breaked Then
+            If res.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                If res.ReadyState <> ReadyState.EnuReadyState.Ok Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
 

@@ -452,7 +452,7 @@ Friend Class AU7x6411
             If hasFieldCategory() Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyForTestComplete)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             Else
                 result.Score = 100
                 result.Message = My.Component.Resources.AuResources.HtmlWellDone
@@ -472,7 +472,7 @@ Friend Class AU7x6411
         End Try
 
         TraceHelp.FinTrace(Me.GetType().ToString(), "Test")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyForTestComplete)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
 #End Region

@@ -77,15 +77,15 @@ Friend Class AU7x6412
         Try
             'Gestion des Ressources 
             Dim returnState As Base.AssignedUnit.ReadyState = My.Component.PreInit.initAU(Resources)
-            If returnState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return returnState
+            If returnState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return returnState
 
             'Vérification que l'application est correcte
             returnState = My.Component.PreInit.IsValidApplication()
-            If returnState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return returnState
+            If returnState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return returnState
 
             'Vérifie qu'il n'y a pas une boite de dialogue bloquante présente
             returnState = My.Component.PreInit.IsDialogBoxClosed()
-            If returnState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return returnState
+            If returnState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return returnState
 
             'Save Value in Registry
             My.Component.PreInit.SaveRegistryValues(userParameters)
@@ -94,11 +94,11 @@ Friend Class AU7x6412
             returnState = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Paths)
             ' Registry values are already saved at this point. Any early return from here on
             ' leaves them saved, and TestComplete is where this class restores them.
-            If returnState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return returnState
+            If returnState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return returnState
 
             'Vérification compte
             returnState = My.Component.PreInit.isCorrectAccount()
-            If returnState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return returnState
+            If returnState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return returnState
 
 
             'SaveParamUser
@@ -109,7 +109,7 @@ Friend Class AU7x6412
 
             'Final TASKS
             returnState = My.Component.PreInit.FinalTasks()
-            If returnState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If returnState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return returnState
             End If
@@ -143,7 +143,7 @@ Friend Class AU7x6412
         Try
             'COMMON TASKS
             Dim returnState As Base.AssignedUnit.ReadyState = My.Component.Init.CommonTasks()
-            If returnState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If returnState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return returnState
             End If
@@ -184,14 +184,14 @@ Friend Class AU7x6412
         Try
             'COMMON TASKS
             Dim returnState As Base.AssignedUnit.ReadyState = My.Component.InitComplete.CommonTasks()
-            If returnState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If returnState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return returnState
             End If
 
             'END TASKS
             returnState = My.Component.InitComplete.FinalTasks()
-            If returnState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If returnState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return returnState
             End If
@@ -218,19 +218,19 @@ Friend Class AU7x6412
         Try
             'Common Tasks
             Dim returnState As Base.AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks()
-            If returnState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return returnState
+            If returnState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return returnState
 
             'Check that explorer have been already displayed (In the Init assigned-unit)
             returnState = My.Component.PreTest.hasExplorer()
             ' Only once an explorer is confirmed is the application masked before the final
             ' tasks.
-            If returnState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return returnState
+            If returnState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return returnState
             ' Desactivate application by withdraw application
             My.Component.ApplicationManager.Activate(False) 'Mask application
 
             'Final Tasks
             returnState = My.Component.PreTest.FinalTasks()
-            If returnState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If returnState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnState
             End If
@@ -268,7 +268,7 @@ Friend Class AU7x6412
             If handleHwndBoiteDialogue.ToInt32 = 0 Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             Dim NumHwndBoiteParent As IntPtr = dialogBox.getParentHwnd(handleHwndBoiteDialogue)
@@ -277,7 +277,7 @@ Friend Class AU7x6412
             If dialogBox.GetText(NumHwndBoiteParent).ToLower <> tabDialogs(1).ToLower Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Only reached when both the dialog and its parent match, so the score is all or
@@ -295,7 +295,7 @@ Friend Class AU7x6412
             Throw WAE
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "Test")
-        Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 #End Region
 
@@ -306,10 +306,10 @@ Friend Class AU7x6412
         Try
             'Common Tasks
             Dim returnState As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks()
-            If returnState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If returnState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' When common tasks are not Ready, registry values are still restored unless
                 ' the state is SkipNext. User parameters are not restored on this path.
-                If returnState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.SkipNext Then
+                If returnState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
                 Return returnState

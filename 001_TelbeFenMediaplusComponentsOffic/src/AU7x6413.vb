@@ -77,13 +77,13 @@ Friend Class AU7x6413
 
             Dim state As ReadyState = My.Component.PreInit.initAU(Me.Resources)
 
-            If (state.ReadyState <> ReadyState.EnuReadyState.Ready) Then Return state
+            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then Return state
 
             state = My.Component.PreInit.IsValidApplication()
-            If (state.ReadyState <> ReadyState.EnuReadyState.Ready) Then Return state
+            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then Return state
 
             state = My.Component.PreInit.IsDialogBoxClosed()
-            If (state.ReadyState <> ReadyState.EnuReadyState.Ready) Then Return state
+            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then Return state
 
 
             ' Registry values are saved before any change to the client, so TestComplete can put
@@ -92,14 +92,14 @@ Friend Class AU7x6413
 
 
             state = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Paths)
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
 
                 Return state
 
             End If
 
             state = My.Component.PreInit.isCorrectAccount()
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
 
                 Return state
 
@@ -110,7 +110,7 @@ Friend Class AU7x6413
 
             ' Base PreInit runs only when every check above returned Ready.
             state = My.Component.PreInit.FinalTasks()
-            If (state.ReadyState <> ReadyState.EnuReadyState.Ready) Then
+            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return state
             End If
@@ -144,7 +144,7 @@ Friend Class AU7x6413
         Try
 
             Dim state As ReadyState = My.Component.Init.CommonTasks()
-            If (state.ReadyState <> ReadyState.EnuReadyState.Ready) Then
+            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
 
                 Return state
@@ -192,7 +192,7 @@ Friend Class AU7x6413
         Try
 
             Dim state As ReadyState = My.Component.InitComplete.CommonTasks()
-            If (state.ReadyState <> ReadyState.EnuReadyState.Ready) Then
+            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
 
                 Return state
@@ -225,7 +225,7 @@ Friend Class AU7x6413
 
 
             state = My.Component.InitComplete.FinalTasks()
-            If (state.ReadyState <> ReadyState.EnuReadyState.Ready) Then
+            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
 
                 Return state
@@ -255,18 +255,18 @@ Friend Class AU7x6413
 
 
             Dim state As ReadyState = My.Component.PreTest.CommonTasks()
-            If (state.ReadyState <> ReadyState.EnuReadyState.Ready) Then Return state
+            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then Return state
 
 
             state = My.Component.PreTest.hasExplorer()
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return state
             End If
 
             ApplicationManager.Activate(False)
 
             state = My.Component.PreTest.FinalTasks()
-            If (state.ReadyState <> ReadyState.EnuReadyState.Ready) Then
+            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
 
                 Return state
@@ -309,7 +309,7 @@ Friend Class AU7x6413
             If colJournalItem.Count = 0 Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
 
@@ -322,7 +322,7 @@ Friend Class AU7x6413
             If journalItem Is Nothing Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' The matching item's inspector, if open, is activated last so it ends up in front.
@@ -337,7 +337,7 @@ Friend Class AU7x6413
             If taskItem Is Nothing Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             result.Score = 100
@@ -355,7 +355,7 @@ Friend Class AU7x6413
         End Try
 
         TraceHelp.FinTrace(Me.GetType().ToString(), "Test")
-        Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -373,9 +373,9 @@ Friend Class AU7x6413
 
             ' On Warning, registry values are left as they are. Any other non-Ready state restores
             ' them before returning.
-            If (state.ReadyState <> ReadyState.EnuReadyState.Ready) Then
+            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then
 
-                If state.ReadyState <> ReadyState.EnuReadyState.Warning Then
+                If state.ReadyState <> ReadyState.EnuReadyState.Ko Then
 
                     My.Component.TestComplete.RestoreRegistryValues(userParams)
 

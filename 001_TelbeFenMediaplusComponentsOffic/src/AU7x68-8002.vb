@@ -72,7 +72,7 @@ Public Overrides Function PreInit() As TelbeFen.Mediaplus.Client.Plugin.Base.Ass
             Res = My.Component.PreInit.initAU(Resources)
             ' The first check that is not Ready stops PreInit, and its state goes back to the
             ' caller unchanged.
-            If Res.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Res.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return Res
             End If
 
@@ -82,7 +82,7 @@ Public Overrides Function PreInit() As TelbeFen.Mediaplus.Client.Plugin.Base.Ass
                                                       My.Component.Resources.AuResources.GetStringValue("Var_AnimComp_Reference"), _
                                                       My.Component.Resources.AuResources.GetStringValue("HtmlContainer_FileName"))
             Res = My.Component.PreInit.IsHtmlFileExist(FileName)
-            If Res.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Res.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return Res
             End If
@@ -229,7 +229,7 @@ Public Overrides Function Test(ByRef result As Client.Plugin.Interfaces.Assigned
         ' The extra "Ok" marks a traced success, which only this path reports.
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
         ' Test reports Ready itself and does not return the base Test result.
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 End Function
 
     ''' -----------------------------------------------------------------------------

@@ -86,13 +86,13 @@ Class AU7x688008
 #Region " Evènements AssignedUnit "
 
     Public Overrides Function PreInit() As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
-        Dim objCommon As New Common()
+        Dim objCommon As New Tools.Common()
         TraceHelp.DebutTrace(Me.GetType().ToString, "PreInit")
         Try
             Dim retourAnimComp As AssignedUnit.ReadyState = My.Component.PreInit.initAU(Resources)
             ' A state other than Yes from initAU is handed back unchanged, which skips the
             ' file check and the container setup.
-            If retourAnimComp.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes Then
+            If retourAnimComp.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return retourAnimComp
             End If
 
@@ -102,7 +102,7 @@ Class AU7x688008
             'Test de la présence de l'animation 
             retourAnimComp = My.Component.PreInit.IsHtmlFileExist(pathAnimComp)
             ' The container is only initialised once the HTML file is known to exist.
-            If retourAnimComp.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes Then
+            If retourAnimComp.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return retourAnimComp
             End If
@@ -130,7 +130,7 @@ Class AU7x688008
     End Function
 
     Public Overrides Function Init() As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
-        Dim objCommon As New Common()
+        Dim objCommon As New Tools.Common()
         TraceHelp.DebutTrace(Me.GetType().ToString, "Init")
         Try
             Try
@@ -224,7 +224,7 @@ Class AU7x688008
         TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Ok")
         ' A learner who fails still returns Yes, because the outcome lives in the score and
         ' not in the ready state.
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Yes)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState

@@ -38,7 +38,7 @@ Friend Class _AUModel : Inherits TelbeFen.Mediaplus.Client.Plugin.Base.V1.Assign
         Trace.Indent()
         Try
             result = My.Component.PreInit.IsDialogBoxClosed()
-            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.True Then
+            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return result
             End If
 
@@ -47,7 +47,7 @@ Friend Class _AUModel : Inherits TelbeFen.Mediaplus.Client.Plugin.Base.V1.Assign
 
             Dim processName As String = My.Component.Resources.AuResources.ApplicationProcessName
             result = My.Component.PreInit.CommonTasks(processName, Paths)
-            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.True Then
+            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return result
             End If
 
@@ -149,12 +149,12 @@ Friend Class _AUModel : Inherits TelbeFen.Mediaplus.Client.Plugin.Base.V1.Assign
         Try
             Dim result As Client.Plugin.Base.AssignedUnit.ReadyState
             result = My.Component.PreTest.CommonTasks()
-            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.True Then
+            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return result
             End If
 
             result = My.Component.PreTest.hasExplorer()
-            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.True Then
+            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return result
             End If
 
@@ -197,7 +197,7 @@ Friend Class _AUModel : Inherits TelbeFen.Mediaplus.Client.Plugin.Base.V1.Assign
             Trace.WriteLine("FIN function " & Me.GetType.ToString & ".Test")
         End Try
         ' This returns True directly and never calls MyBase.Test.
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.True)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As Client.Plugin.Base.AssignedUnit.ReadyState
@@ -208,7 +208,7 @@ Friend Class _AUModel : Inherits TelbeFen.Mediaplus.Client.Plugin.Base.V1.Assign
             ' RestoreParamUser and FinalTasks(Paths) run only when CommonTasks returns True.
             ' Otherwise the saved user settings are not put back in this phase.
             result = My.Component.TestComplete.CommonTasks
-            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.True Then
+            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return result
             End If
 

@@ -255,14 +255,14 @@ Friend Class AU7x6102
             End If
 
             'save reading pane
-            userParameters.readingPane = My.Component.ApplicationManager.Application.ActiveExplorer.IsPaneVisible(OutlookInterop.OlPane.olReadingPane)
+            userParameters.readingPane = My.Component.ApplicationManager.Application.ActiveExplorer.IsPaneVisible(OutlookInterop.OlPane.olPreview)
 
             'Hide reading pane
             If userParameters.readingPane Then
                 ' readingPane keeps the state found before hiding, so TestComplete can reapply
                 ' it. When the pane was already hidden nothing is changed here, and the
                 ' learner still has to show it.
-                My.Component.ApplicationManager.Application.ActiveExplorer.ShowPane(OutlookInterop.OlPane.olReadingPane, False)
+                My.Component.ApplicationManager.Application.ActiveExplorer.ShowPane(OutlookInterop.OlPane.olPreview, False)
             End If
 
             ' The pane has already been hidden at this point, so a non-Ok state here returns
@@ -402,7 +402,7 @@ Friend Class AU7x6102
             ' Scoring is all or nothing. The score is 0 with Html_Response_A while the active
             ' explorer's reading pane is hidden, and 100 with HtmlWellDone once it is visible.
             ' Other explorer windows are not checked.
-            If (Not My.Component.ApplicationManager.Application.ActiveExplorer.IsPaneVisible(OutlookInterop.OlPane.olReadingPane)) Then
+            If (Not My.Component.ApplicationManager.Application.ActiveExplorer.IsPaneVisible(OutlookInterop.OlPane.olPreview)) Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
                 ' The ready state is Ok for a wrong answer too; the outcome is carried in
@@ -458,7 +458,7 @@ Friend Class AU7x6102
             ' state is Inconnu. User parameters and the reading pane are left as they are, and
             ' the failing state is returned to the caller.
             If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Inconnu Then
+                If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
                 Return readyState
@@ -541,10 +541,10 @@ Friend Class AU7x6102
             End If
 
             'if current is not default value, restore readingpane
-            If userParameters.readingPane <> My.Component.ApplicationManager.Application.ActiveExplorer.IsPaneVisible(OutlookInterop.OlPane.olReadingPane) Then
+            If userParameters.readingPane <> My.Component.ApplicationManager.Application.ActiveExplorer.IsPaneVisible(OutlookInterop.OlPane.olPreview) Then
                 ' ShowPane is called only when the active explorer's pane differs from the
                 ' saved state, so a pane already in the saved state is left alone.
-                objExplorer.ShowPane(OutlookInterop.OlPane.olReadingPane, userParameters.readingPane)
+                objExplorer.ShowPane(OutlookInterop.OlPane.olPreview, userParameters.readingPane)
             End If
 
             'if explorer has been created, then reset active folder to default value

@@ -71,20 +71,20 @@ Friend Class AU7x6216 : Inherits AssignedUnitModel
 
             'Initialisation de l'AU
             Dim result As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.PreInit.initAU(Resources)
-            If result.ReadyState <> ReadyState.EnuReadyState.success Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return result
             End If
 
             'Contrôle que c'est le bon applicatif
             result = My.Component.PreInit.IsValidApplication
-            If result.ReadyState <> ReadyState.EnuReadyState.success Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return result
             End If
 
             ' The check that no dialog box is open runs before any setting is saved or any
             ' window is changed.
             result = My.Component.PreInit.IsDialogBoxClosed
-            If result.ReadyState <> ReadyState.EnuReadyState.success Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return result
             End If
 
@@ -94,12 +94,12 @@ Friend Class AU7x6216 : Inherits AssignedUnitModel
 
             'Réalisation des tâches communes pour terminer
             result = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Me.Paths)
-            If result.ReadyState <> ReadyState.EnuReadyState.success Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return result
             End If
 
             result = My.Component.PreInit.isCorrectAccount()
-            If result.ReadyState <> ReadyState.EnuReadyState.success Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return result
             End If
 
@@ -113,7 +113,7 @@ Friend Class AU7x6216 : Inherits AssignedUnitModel
 
             'Cette étape de post initialisation
             result = My.Component.PreInit.FinalTasks
-            If result.ReadyState <> ReadyState.EnuReadyState.success Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2013.Outlook.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return result
             End If
@@ -155,7 +155,7 @@ Friend Class AU7x6216 : Inherits AssignedUnitModel
         Try
 
             Dim result As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.Init.CommonTasks
-            If result.ReadyState <> ReadyState.EnuReadyState.success Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2013.Outlook.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return result
             End If
@@ -203,13 +203,13 @@ Friend Class AU7x6216 : Inherits AssignedUnitModel
         Try
 
             Dim result As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.InitComplete.CommonTasks
-            If result.ReadyState <> ReadyState.EnuReadyState.success Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return result
             End If
 
             result = My.Component.InitComplete.FinalTasks
-            If result.ReadyState <> ReadyState.EnuReadyState.success Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2013.Outlook.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return result
             End If
@@ -244,21 +244,21 @@ Friend Class AU7x6216 : Inherits AssignedUnitModel
         Try
 
             Dim result As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks
-            If result.ReadyState <> ReadyState.EnuReadyState.success Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return result
             End If
 
             ' The explorer check comes before activating the application, so Activate is
             ' reached only when the check succeeds.
             result = My.Component.PreTest.hasExplorer()
-            If result.ReadyState <> ReadyState.EnuReadyState.success Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return result
             End If
 
             My.Component.ApplicationManager.Activate(False)
 
             result = My.Component.PreTest.FinalTasks
-            If result.ReadyState <> ReadyState.EnuReadyState.success Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2013.Outlook.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
@@ -326,11 +326,11 @@ Friend Class AU7x6216 : Inherits AssignedUnitModel
             If hwndDialogBoxesName.ToInt32 = 0 Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
-                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.success)
+                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.Ok)
             ElseIf foundValidateTab = False Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
-                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.success)
+                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.Ok)
             Else
                 ' This branch does not return here; it falls through to the success return
                 ' after the Try block.
@@ -354,7 +354,7 @@ Friend Class AU7x6216 : Inherits AssignedUnitModel
         End Try
 
         TelbeFen.Mediaplus.Components.Office.V2013.Outlook.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test")
-        Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.success)
+        Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -370,8 +370,8 @@ Friend Class AU7x6216 : Inherits AssignedUnitModel
             ' A state that is neither success nor inProgress still restores the registry
             ' values saved in PreInit, but not the user parameters. An inProgress state
             ' returns with nothing restored.
-            If result.ReadyState <> ReadyState.EnuReadyState.success Then
-                If result.ReadyState <> ReadyState.EnuReadyState.inProgress Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
                 Return result

@@ -71,13 +71,12 @@ Friend Class AU3x8511
     Public Overrides Function PreInit() As AssignedUnit.ReadyState
         TraceHelp.DebutTrace(MyBase.GetType.ToString, "PreInit")
         Try
-            With My.Component.PreInit
                 Dim objReadyState As ReadyState
 
-                objReadyState = .IsValidApplication(Resources)
+                objReadyState = My.Component.PreInit.IsValidApplication(Resources)
                 ' An unusable application stops the step here, before the working folder is
                 ' emptied or any settings are saved.
-                If objReadyState.ReadyState <> ReadyState.EnuReadyState.RdyOk Then
+                If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                     TraceHelp.FinTrace(MyBase.GetType.ToString, "PreInit")
                     Return objReadyState
                 End If
@@ -88,11 +87,10 @@ Friend Class AU3x8511
 
                 Dim processName As String = Resources.ApplicationProcessName
                 'Gestion des tâches communes
-                .CommonTasks(processName, Resources)
+                My.Component.PreInit.CommonTasks(processName, Resources)
 
                 'Sauvegarde Parametres Utilisateurs
-                userParameters = .SaveUserParameters(Resources)
-            End With
+                userParameters = My.Component.PreInit.SaveUserParameters(Resources)
         Catch objExc As Common.Exceptions.WindowsApplicationException
             TraceHelp.FinTrace(MyBase.GetType.ToString, "PreInit")
             Throw
@@ -114,7 +112,6 @@ Friend Class AU3x8511
 
         Dim objFile As TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileInfos
         Try
-            With My.Component.Init
                 'Copie du fichier source
                 Dim objSourceFolders As New TelbeFen.Mediaplus.Client.Plugin.Base.Component.FolderInfos With _
                      {
@@ -135,14 +132,13 @@ Friend Class AU3x8511
                 document.Activate()
 
                 '''Gestion de la vue initiale.
-                .ManageInitialView(Paths)
+                My.Component.Init.ManageInitialView(Paths)
 
                 '''Sauvegarde des paramètres généraux du document.
-                .SaveParamDocument(userParameters)
+                My.Component.Init.SaveParamDocument(userParameters)
 
                 '''Gestion des tâches finales.
-                .FinalTasks(Resources, Paths)
-            End With
+                My.Component.Init.FinalTasks(Resources, Paths)
         Catch objExc As Common.Exceptions.WindowsApplicationException
             TraceHelp.FinTrace(MyBase.GetType.ToString, "Init")
             Throw
@@ -201,10 +197,9 @@ Friend Class AU3x8511
         Dim objReadyState As ReadyState
 
         Try
-            With My.Component.PreTest
                 'Traitements communs au test.
-                objReadyState = .CommonTasks(Resources, False)
-                If objReadyState.ReadyState <> ReadyState.EnuReadyState.RdyOk Then
+                objReadyState = My.Component.PreTest.CommonTasks(Resources, False)
+                If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                     TraceHelp.FinTrace(MyBase.GetType.ToString, "PreTest")
                     Return objReadyState
                 End If
@@ -215,40 +210,40 @@ Friend Class AU3x8511
                 '''''''''''''''''''''''''''''''''''''''''''''''''''''''
                 ' Gestion de l'objet Document
                 '''''''''''''''''''''''''''''''''''''''''''''''''''''''
-                objReadyState = .GetDocument(Resources, document, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-                If objReadyState.ReadyState <> ReadyState.EnuReadyState.RdyOk Then
+                objReadyState = My.Component.PreTest.GetDocument(Resources, document, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
+                If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                     TraceHelp.FinTrace(MyBase.GetType.ToString, "PreTest")
                     Return objReadyState
                 End If
 
                 '''''''''''''''''''''''''''''''''''''''''
                 'Le document est-il bien existant en mémoire ?
-                objReadyState = .IsDocumentActive(Resources, document)
-                If objReadyState.ReadyState <> ReadyState.EnuReadyState.RdyOk Then
+                objReadyState = My.Component.PreTest.IsDocumentActive(Resources, document)
+                If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                     TraceHelp.FinTrace(MyBase.GetType.ToString, "PreTest")
                     Return objReadyState
                 End If
 
                 '''''''''''''''''''''''''''''''''''''''''
                 'La forme de l'affichage courante est-elle valide ?
-                objReadyState = .ViewIncorrect(Resources)
-                If objReadyState.ReadyState <> ReadyState.EnuReadyState.RdyOk Then
+                objReadyState = My.Component.PreTest.ViewIncorrect(Resources)
+                If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                     TraceHelp.FinTrace(MyBase.GetType.ToString, "PreTest")
                     Return objReadyState
                 End If
 
                 '''''''''''''''''''''''''''''''''''''''''
                 'Le signet est-il présent?
-                objReadyState = .BookmarkExists(Resources, document, New String() {"e01", "s01"})
-                If objReadyState.ReadyState <> ReadyState.EnuReadyState.RdyOk Then
+                objReadyState = My.Component.PreTest.BookmarkExists(Resources, document, New String() {"e01", "s01"})
+                If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                     TraceHelp.FinTrace(MyBase.GetType.ToString, "PreTest")
                     Return objReadyState
                 End If
 
                 '''''''''''''''''''''''''''''''''''''''''
                 'La structure de la table est-elle correcte?
-                objReadyState = .structureTableOk(Resources, document, 2, 1, 2, 6, 12)
-                If objReadyState.ReadyState <> ReadyState.EnuReadyState.RdyOk Then
+                objReadyState = My.Component.PreTest.structureTableOk(Resources, document, 2, 1, 2, 6, 12)
+                If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                     TraceHelp.FinTrace(MyBase.GetType.ToString, "PreTest")
                     Return objReadyState
                 End If
@@ -260,20 +255,19 @@ Friend Class AU3x8511
 
                 ''''''''''''''''''''''''''''''''
                 'En colonne 01, les valeurs sont-elles astucieusement intervertis ?
-                objReadyState = .valuesTableOk(Resources, initialValuesCol1, currentValuesCol1)
-                If objReadyState.ReadyState <> ReadyState.EnuReadyState.RdyOk Then
+                objReadyState = My.Component.PreTest.valuesTableOk(Resources, initialValuesCol1, currentValuesCol1)
+                If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                     TraceHelp.FinTrace(MyBase.GetType.ToString, "PreTest")
                     Return objReadyState
                 End If
 
                 ''''''''''''''''''''''''''''''''
                 'En colonne 02, les valeurs sont-elles astucieusement intervertis ?
-                objReadyState = .valuesTableOk(Resources, initialValuesCol2, currentValuesCol2)
-                If objReadyState.ReadyState <> ReadyState.EnuReadyState.RdyOk Then
+                objReadyState = My.Component.PreTest.valuesTableOk(Resources, initialValuesCol2, currentValuesCol2)
+                If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                     TraceHelp.FinTrace(MyBase.GetType.ToString, "PreTest")
                     Return objReadyState
                 End If
-            End With
         Catch objExc As Common.Exceptions.WindowsApplicationException
             TraceHelp.FinTrace(MyBase.GetType.ToString, "PreTest")
             Throw
@@ -317,7 +311,7 @@ Friend Class AU3x8511
                     TraceHelp.FinTrace(MyBase.GetType.ToString, "Test", "Html_Response_SRF")
                     ' A wrong arrangement is a graded result with score 0, not an error, so the
                     ' ready state is still RdyOk.
-                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.RdyOk)
+                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
             Next
 
@@ -340,24 +334,23 @@ Friend Class AU3x8511
         End Try
 
         TraceHelp.FinTrace(MyBase.GetType.ToString, "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.RdyOk)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As AssignedUnit.ReadyState
         TraceHelp.DebutTrace(MyBase.GetType.ToString, "TestComplete")
         Try
-            With My.Component.TestComplete
 
                 ' If CommonTasks fails, the step returns before any parameters are restored or
                 ' files are closed below.
-                Dim objReadyState = .CommonTasks(Resources, False)
-                If objReadyState.ReadyState <> ReadyState.EnuReadyState.RdyOk Then
+                Dim objReadyState = My.Component.TestComplete.CommonTasks(Resources, False)
+                If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                     '''Si on n'a pas pu sauvegarder le score, on ferme tout pour libérer le dossier eleve de son appartenance.
-                    If objReadyState.ReadyState = ReadyState.EnuReadyState.RdyFailed Then
+                    If objReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
                         ' If this cleanup succeeds, the original failing state is still returned.
                         ' Only a failed cleanup replaces it.
-                        Dim objReadyState2 = .CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFilePath, Resources)
-                        If objReadyState2.ReadyState <> ReadyState.EnuReadyState.RdyOk Then
+                        Dim objReadyState2 = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
+                        If objReadyState2.ReadyState <> ReadyState.EnuReadyState.Ok Then
                             TraceHelp.FinTrace(MyBase.GetType.ToString, "TestComplete")
                             Return objReadyState2
                         End If
@@ -367,35 +360,34 @@ Friend Class AU3x8511
                 End If
 
                 'Restauration des paramètres du document
-                .RestoreParamDocument(userParameters)
+                My.Component.TestComplete.RestoreParamDocument(userParameters)
 
                 'Fermeture du fichier de travail
-                .CloseWorkingFile(Resources, 1)
+                My.Component.TestComplete.CloseWorkingFile(Resources, 1)
 
                 'Fermeture des autres fichiers ouverts
-                objReadyState = .CloseOtherFiles(Resources)
-                If objReadyState.ReadyState <> ReadyState.EnuReadyState.RdyOk Then
+                objReadyState = My.Component.TestComplete.CloseOtherFiles(Resources)
+                If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                     TraceHelp.FinTrace(MyBase.GetType.ToString, "TestComplete")
                     Return objReadyState
                 End If
 
                 'Restauration des paramètres de l'utilisateur
-                .RestoreUserParameters(userParameters)
+                My.Component.TestComplete.RestoreUserParameters(userParameters)
 
                 ' The user's parameters are restored before this call, so they are put back even
                 ' if closing files here fails.
-                objReadyState = .CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFilePath, Resources)
-                If objReadyState.ReadyState <> ReadyState.EnuReadyState.RdyOk Then
+                objReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
+                If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                     TraceHelp.FinTrace(MyBase.GetType.ToString, "TestComplete")
                     Return objReadyState
                 End If
 
-                objReadyState = .FinalTasks(Resources)
-                If objReadyState.ReadyState <> ReadyState.EnuReadyState.RdyOk Then
+                objReadyState = My.Component.TestComplete.FinalTasks(Resources)
+                If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                     TraceHelp.FinTrace(MyBase.GetType.ToString, "TestComplete")
                     Return objReadyState
                 End If
-            End With
         Catch objExc As Common.Exceptions.WindowsApplicationException
             TraceHelp.FinTrace(MyBase.GetType.ToString, "TestComplete")
             Throw

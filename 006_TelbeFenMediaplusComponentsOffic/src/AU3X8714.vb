@@ -83,7 +83,7 @@ Friend Class AU3x8714
 			' An invalid application returns before the working folder is emptied or any user
 			' setting is saved.
 			Dim column4ReadyState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.PreInit.IsValidApplication(Resources)
-			If Not (column4ReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK) Then
+			If Not (column4ReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 				Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
 				Return column4ReadyState
 			End If
@@ -238,37 +238,37 @@ Friend Class AU3x8714
 		Try
 
 			Dim column4ReadyState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks(Resources, False)
-			If column4ReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+			If column4ReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return column4ReadyState
 			End If
 			My.Component.ApplicationManager.Activate()
 			column4ReadyState = My.Component.PreTest.GetDocument(Resources, document, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
 
-			If column4ReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+			If column4ReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return column4ReadyState
 			End If
 			column4ReadyState = My.Component.PreTest.IsDocumentActive(Resources, document)
-			If column4ReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+			If column4ReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return column4ReadyState
 			End If
 			column4ReadyState = My.Component.PreTest.ViewIncorrect(Resources)
 
-			If column4ReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+			If column4ReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return column4ReadyState
 
 			End If
 			column4ReadyState = My.Component.PreTest.BookmarkExists(Resources, document, {"e01"})
 
-			If column4ReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+			If column4ReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return column4ReadyState
 			End If
 			column4ReadyState = My.Component.PreTest.isMergedDocument(Resources, document)
-			If column4ReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+			If column4ReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return column4ReadyState
 			End If
@@ -276,7 +276,7 @@ Friend Class AU3x8714
 			' active, the view is correct, bookmark e01 exists and the merged-document check
 			' passes. The first non-OK state is returned to the page.
 			column4ReadyState = TestTables(document)
-			If column4ReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+			If column4ReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return column4ReadyState
 			End If
@@ -341,7 +341,7 @@ Friend Class AU3x8714
 				result.Score = 0
 				result.Message = Resources.GetStringValue("Html_Response_A")
 				Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-				Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK)
+				Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 			End If
 			' TestTables in PreTest already rejects fewer than five paragraphs in the first
 			' cell, so together the two checks require exactly five. Six or more gives
@@ -350,7 +350,7 @@ Friend Class AU3x8714
 				result.Score = 0
 				result.Message = Resources.GetStringValue("Html_Response_B")
 				Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-				Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK)
+				Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 			End If
 			'Cacher les codes de champ
 			My.Component.ApplicationManager.Application.ActiveWindow.View.ShowFieldCodes = False
@@ -366,12 +366,12 @@ Friend Class AU3x8714
 				result.Score = 0
 				result.Message = Resources.GetStringValue("Html_Response_SRF")
 				Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-				Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK)
+				Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 			ElseIf document.Paragraphs(4).Range.Fields.Count = 0 Then
 				result.Score = 0
 				result.Message = Resources.GetStringValue("Html_Response_SRF")
 				Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-				Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK)
+				Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 			Else
 				' Accepts the field code written either as MERGEFIELD name or as MERGEFIELD
 				' "name"; the same quote character closes the quoted form. The first match
@@ -387,7 +387,7 @@ Friend Class AU3x8714
 					result.Score = 0
 					result.Message = Resources.GetStringValue("Html_Response_SRF")
 					Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-					Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK)
+					Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 				End If
 			End If
 			' Checks paragraphs 4, 10, 16, 22 and so on up to the last paragraph. The field
@@ -400,7 +400,7 @@ Friend Class AU3x8714
 					result.Score = 0
 					result.Message = Resources.GetStringValue("Html_Response_C")
 					Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-					Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK)
+					Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 				End If
 			Next
 			' Runs after the per-block check, so a missing field is reported before an extra
@@ -409,7 +409,7 @@ Friend Class AU3x8714
 				result.Score = 0
 				result.Message = Resources.GetStringValue("Html_Response_D")
 				Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
-				Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK)
+				Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 			End If
 			' Reached only when every check above has passed; any failure has already returned
 			' with a score of zero.
@@ -437,7 +437,7 @@ Friend Class AU3x8714
 			dfField = Nothing
 		End Try
 		Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-		Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK)
+		Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 	End Function
 
 	''' <summary>
@@ -473,12 +473,12 @@ Friend Class AU3x8714
 		Try
 			Dim column4ReadyState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Resources, False)
 
-			If column4ReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
-				If column4ReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.NotOK Then
+			If column4ReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+				If column4ReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
 					' On NotOK, the files left open in the working folders are still closed
 					' before the state is returned; other non-OK states return at once.
 					Dim readyState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
-					If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+					If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 						TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
 						Return readyState
 					End If
@@ -494,7 +494,7 @@ Friend Class AU3x8714
 
 			My.Component.TestComplete.CloseWorkingFile(Resources, 1)
 			column4ReadyState = My.Component.TestComplete.CloseOtherFiles(Resources)
-			If column4ReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+			If column4ReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
 				Return column4ReadyState
 			End If
@@ -506,14 +506,14 @@ Friend Class AU3x8714
 			' Delete files which have been created during the exercice
 			' Effacer les fichiers créés pendant l'exécution de l'exercice
 			Dim readyState2 As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
-			If readyState2.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+			If readyState2.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
 				Return readyState2
 			End If
 
 			' Perform the final tasks
 			Dim readyState3 As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.FinalTasks(Resources)
-			If readyState3.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+			If readyState3.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
 				Return readyState3
 			End If
@@ -570,7 +570,7 @@ Friend Class AU3x8714
 			End If
 
 			TraceHelp.FinTrace(Me.GetType.ToString, "TestTables", "Ok")
-			Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK)
+			Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
 		Catch ex As WindowsApplicationException
 			TraceHelp.FinTrace(Me.GetType.ToString, "TestTables")

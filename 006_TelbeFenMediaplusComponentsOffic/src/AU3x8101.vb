@@ -1,7 +1,7 @@
 Imports TelbeFen.Mediaplus.Client.Plugin.Base
 Imports TelbeFen.Common.Exceptions
 Imports TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.Tools
-Imports Interop = Microsoft.Office.Interop
+Imports OfficeInterop = Microsoft.Office.Interop
 Imports Word = Microsoft.Office.Interop.Word
 
 '' <summary>
@@ -10,7 +10,7 @@ Imports Word = Microsoft.Office.Interop.Word
 Friend Class AU3x8101 : Inherits AssignedUnitModel
     Private userParameters As UserParameters
     Private fileDate As DateTime
-    Private document As Interop.Word.Document = Nothing
+    Private document As OfficeInterop.Word.Document = Nothing
     Private AppManager101 As My.Component.PreInit.AU101
     ''' <summary>
     ''' -1 means the user's value was never saved, and TestComplete writes it back only when it
@@ -52,13 +52,13 @@ Friend Class AU3x8101 : Inherits AssignedUnitModel
             ' Both checks return their non-Ready state at once, so the folder and recent lists are
             ' left untouched unless Word is valid and started.
             ReadyState = My.Component.PreInit.IsValidApplication(Resources)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return ReadyState
             End If
 
             ReadyState = My.Component.PreInit.IsApplicationStarted(Resources)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return ReadyState
             End If
@@ -168,18 +168,18 @@ Friend Class AU3x8101 : Inherits AssignedUnitModel
 
             ReadyState = My.Component.PreTest.hasAppWord(Resources)
 
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyState
             End If
 
             ' Attaches to an already running Word. If none is found, Application stays Nothing and
             ' the common pre-test tasks are skipped, but the process is still activated.
-            My.Component.ApplicationManager.Application = My.Component.ApplicationManager.getActiveObject("Word.Application")
+            My.Component.ApplicationManager.Application = My.Component.ApplicationManager.getActiveObject("Microsoft.Office.Interop.Word.Application")
 
             If Not My.Component.ApplicationManager.Application Is Nothing Then
                 ReadyState = My.Component.PreTest.CommonTasks(Resources, True)
-                If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                     Return ReadyState
                 End If
@@ -195,7 +195,7 @@ Friend Class AU3x8101 : Inherits AssignedUnitModel
             If Not My.Component.ApplicationManager.Application Is Nothing Then
                 ' Maximizing needs the automation object, so this is skipped when attaching
                 ' failed.
-                My.Component.ApplicationManager.Application.WindowState = Interop.Word.WdWindowState.wdWindowStateMaximize
+                My.Component.ApplicationManager.Application.WindowState = OfficeInterop.Word.WdWindowState.wdWindowStateMaximize
             End If
 
         Catch we As WindowsApplicationException
@@ -238,7 +238,7 @@ Friend Class AU3x8101 : Inherits AssignedUnitModel
 
             ' Reattaches when Application was never set or was cleared.
             If My.Component.ApplicationManager.Application Is Nothing Then
-                My.Component.ApplicationManager.Application = My.Component.ApplicationManager.getActiveObject("Word.Application")
+                My.Component.ApplicationManager.Application = My.Component.ApplicationManager.getActiveObject("Microsoft.Office.Interop.Word.Application")
             End If
 
             ' Without an automation object, every WINWORD process is closed through the shell.
@@ -249,7 +249,7 @@ Friend Class AU3x8101 : Inherits AssignedUnitModel
                     Threading.Thread.Sleep(1000)
                 Next
                 ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
-                If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                     Return ReadyState
                 End If
@@ -258,12 +258,12 @@ Friend Class AU3x8101 : Inherits AssignedUnitModel
 
                 'record des taches realises avec succes
                 ReadyState = My.Component.TestComplete.CommonTasks(Resources, True)
-                If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     ' Only NotReady still cleans the exercise folders. Other non-Ready states skip
                     ' cleaning but still shut Word down.
-                    If ReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.NotReady Then
+                    If ReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                         closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
-                        If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                        If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                             Return closeState
                         End If
@@ -290,13 +290,13 @@ Friend Class AU3x8101 : Inherits AssignedUnitModel
                 My.Component.TestComplete.CloseNewFiles()
                 ReadyState = My.Component.TestComplete.CloseOtherFiles(Resources)
 
-                If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                     Return ReadyState
                 End If
 
                 ' delete tha last saved file (restore button in word)
-                For Each oRecentFile As Interop.Word.RecentFile In My.Component.ApplicationManager.Application.RecentFiles
+                For Each oRecentFile As OfficeInterop.Word.RecentFile In My.Component.ApplicationManager.Application.RecentFiles
                     If oRecentFile.Name.ToLower().Contains(Resources.GetStringValue("File_DestinationName_1").ToLower) Then
                         oRecentFile.Delete()
                     End If
@@ -305,7 +305,7 @@ Friend Class AU3x8101 : Inherits AssignedUnitModel
                 ' Folders are cleaned only after Word has closed its files, since open files could
                 ' block deletion.
                 ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
-                If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                     Return ReadyState
                 End If

@@ -192,7 +192,7 @@ Friend Class AU3x8103
             If ReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' Only StartAgain triggers closing every file in the working and source
                 ' folders. Any other non-Ok state is returned as is, with files left open.
-                If ReadyState.ReadyState = ReadyState.EnuReadyState.StartAgain Then
+                If ReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
                     'Lors de l'initialisation du composant, la fermeture des instances devait être ignoree.
                     'Comme le test de completion s'arrete à la premiere erreur, l'instance de Word n'a donc peut-etre pas ete fermee.
                     'Il faut donc la fermer maintenant.
@@ -271,7 +271,7 @@ Friend Class AU3x8103
     ''' positionBookmark = 118 gives a warning box and ShowDialogAndStartAgain, while End = 118
     ''' gives Ok.
     ''' </summary>
-    Private Function BookmarkEndPosition(ByVal resources As ResourceManager, ByVal bookmark As Bookmark, ByVal positionBookmark As Integer) As ReadyState
+    Private Function BookmarkEndPosition(ByVal resources As V1.ResourceManager, ByVal bookmark As Bookmark, ByVal positionBookmark As Integer) As ReadyState
 
         Dim messageBoxData As New MessageBoxContent
         TraceHelp.DebutTrace(Me.GetType.ToString, "BookmarkEndPosition")

@@ -78,14 +78,14 @@ Friend Class AU3x8104
     ''' use it, so they rely on this phase having succeeded.
     ''' </summary>
     Public Overrides Function PreInit() As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
-        DebutTrace(Me.GetType.ToString, "PreInit")
+        TraceHelp.DebutTrace(Me.GetType.ToString, "PreInit")
         Dim state As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
         Try
             ' Vérifier que l'application office est valide
             state = My.Component.PreInit.IsValidApplication(Me.Resources)
             ' Si la vérif d'application est KO
-            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
-                FinTrace(Me.GetType.ToString, "PreInit")
+            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return state
             Else
                 '------------------------------------------------------------------------
@@ -102,7 +102,7 @@ Friend Class AU3x8104
 
             End If
         Catch appException As TelbeFen.Common.Exceptions.WindowsApplicationException
-            FinTrace(Me.GetType.ToString, "PreInit")
+            TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
             ' A bare Throw keeps the original stack trace, so an error already numbered
             ' further down is not wrapped a second time under this class's number.
             Throw
@@ -110,10 +110,10 @@ Friend Class AU3x8104
             Dim exc As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
             exc.ErrorNumber = enuExceptionNumber.AU3x8104_PreInit_Error
             System.Diagnostics.Trace.TraceError("Error : " & exc.ToString)
-            FinTrace(Me.GetType.ToString, "PreInit")
+            TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
             Throw exc
         End Try
-        FinTrace(Me.GetType.ToString, "PreInit")
+        TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
         ' The base phase is reached only when every step above succeeded; a non-Ready check
         ' returns its own state instead.
         Return MyBase.PreInit()
@@ -124,7 +124,7 @@ Friend Class AU3x8104
     ''' never edits the source file.
     ''' </summary>
     Public Overrides Function Init() As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
-        DebutTrace(Me.GetType.ToString, "Init")
+        TraceHelp.DebutTrace(Me.GetType.ToString, "Init")
 
         Dim fi As FileInfos
         Try
@@ -157,18 +157,18 @@ Friend Class AU3x8104
             '------------------------------------------------------------------------
             My.Component.Init.FinalTasks(Me.Resources, Paths)
         Catch appException As TelbeFen.Common.Exceptions.WindowsApplicationException
-            FinTrace(Me.GetType.ToString, "Init")
+            TraceHelp.FinTrace(Me.GetType.ToString, "Init")
             Throw
         Catch ex As Exception
             Dim exc As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
             exc.ErrorNumber = enuExceptionNumber.AU3x8104_Init_Error
             System.Diagnostics.Trace.TraceError("Error : " & exc.ToString)
-            FinTrace(Me.GetType.ToString, "Init")
+            TraceHelp.FinTrace(Me.GetType.ToString, "Init")
             Throw exc
         Finally
             fi = Nothing
         End Try
-        FinTrace(Me.GetType.ToString, "Init")
+        TraceHelp.FinTrace(Me.GetType.ToString, "Init")
 
         Return MyBase.Init()
     End Function
@@ -181,7 +181,7 @@ Friend Class AU3x8104
         '-------------------------------------------------------------------
         ' Trace
         '-------------------------------------------------------------------
-        DebutTrace(Me.GetType.ToString, "InitComplete")
+        TraceHelp.DebutTrace(Me.GetType.ToString, "InitComplete")
 
         ' All seven flags are captured before any is changed; reading one after the changes
         ' below would save False and lose the user's setting at restore time.
@@ -207,17 +207,17 @@ Friend Class AU3x8104
             ApplicationManager.Application.ActiveWindow.View.ShowObjectAnchors = False
 
         Catch appException As TelbeFen.Common.Exceptions.WindowsApplicationException
-            FinTrace(Me.GetType.ToString, "InitComplete")
+            TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
             Throw
         Catch ex As Exception
             Dim exc As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
             exc.ErrorNumber = enuExceptionNumber.AU3x8104_InitComplete_Error
             System.Diagnostics.Trace.TraceError("Error : " & exc.ToString)
-            FinTrace(Me.GetType.ToString, "InitComplete")
+            TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
             Throw exc
         End Try
         ' Trace
-        FinTrace(Me.GetType.ToString, "InitComplete")
+        TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
 
         Return MyBase.InitComplete()
     End Function
@@ -227,7 +227,7 @@ Friend Class AU3x8104
     ''' later checks assume the earlier ones passed.
     ''' </summary>
     Public Overrides Function PreTest() As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
-        DebutTrace(Me.GetType.ToString, "PreTest")
+        TraceHelp.DebutTrace(Me.GetType.ToString, "PreTest")
 
         Dim state As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
         Try
@@ -239,8 +239,8 @@ Friend Class AU3x8104
             ' 1. On verifie que les bonnes marques sont affichées
             state = My.Component.PreTest.CommonTasks(Resources, False)
             ' Si on a pas les bonnes marques on quitte
-            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
-                FinTrace(Me.GetType.ToString, "PreTest")
+            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             Else
 
@@ -254,23 +254,23 @@ Friend Class AU3x8104
                 state = My.Component.PreTest.GetDocument(Me.Resources, document, Me.Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
                 ' The working file path is rebuilt from the same resource name that Init used,
                 ' so both must name the same file.
-                If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
-                    FinTrace(Me.GetType.ToString, "PreTest")
+                If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                    TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                     Return state
                 Else
 
                     ' 4. Vérif si document est activé
                     state = My.Component.PreTest.IsDocumentActive(Me.Resources, document)
-                    If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
-                        FinTrace(Me.GetType.ToString, "PreTest")
+                    If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                         Return state
                     Else
 
                         ' 5. vérif qu'on est en affichage page inactif
                         state = My.Component.PreTest.ViewIncorrect(Me.Resources)
                         ' Only reached once the document is known to be the active one.
-                        If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
-                            FinTrace(Me.GetType.ToString, "PreTest")
+                        If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                            TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                             Return state
                         Else
 
@@ -278,8 +278,8 @@ Friend Class AU3x8104
                             state = My.Component.PreTest.BookmarkExists(Me.Resources, document, {"e01"})
                             ' The bookmark name "e01" is passed as it stands; a non-Ready
                             ' result ends the pre-test before the learner's work is scored.
-                            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
-                                FinTrace(Me.GetType.ToString, "PreTest")
+                            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                                TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                                 Return state
                             End If
 
@@ -288,16 +288,16 @@ Friend Class AU3x8104
                 End If
             End If
         Catch appException As TelbeFen.Common.Exceptions.WindowsApplicationException
-            FinTrace(Me.GetType.ToString, "PreTest")
+            TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw
         Catch ex As Exception
             Dim exc As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
             exc.ErrorNumber = enuExceptionNumber.AU3x8104_Test_Error
             System.Diagnostics.Trace.TraceError("Error : " & exc.ToString)
-            FinTrace(Me.GetType.ToString, "PreTest")
+            TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw exc
         End Try
-        FinTrace(Me.GetType.ToString, "PreTest")
+        TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 
         Return MyBase.PreTest()
     End Function
@@ -308,7 +308,7 @@ Friend Class AU3x8104
     ''' active.
     ''' </summary>
     Public Overrides Function Test(ByRef result As TelbeFen.Mediaplus.Client.Plugin.Interfaces.AssignedUnit.Result) As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
-        DebutTrace(Me.GetType.ToString, "Test")
+        TraceHelp.DebutTrace(Me.GetType.ToString, "Test")
 
         ' A fresh Result is assigned before the Try, so the caller gets an object even if the
         ' check throws.
@@ -336,24 +336,24 @@ Friend Class AU3x8104
                 ' operand, so all seven properties are read each time.
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_SRF")
-                FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
+                TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
                 ' This early return still passes through Finally, so the document field is
                 ' cleared on both outcomes.
-                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             Else
                 result.Score = 100
                 result.Message = Resources.HtmlWellDone
             End If
 
         Catch appException As TelbeFen.Common.Exceptions.WindowsApplicationException
-            FinTrace(Me.GetType.ToString, "Test")
+            TraceHelp.FinTrace(Me.GetType.ToString, "Test")
             Throw
 
         Catch ex As Exception
             Dim exc As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
             exc.ErrorNumber = enuExceptionNumber.AU3x8104_Test_Error
             System.Diagnostics.Trace.TraceError("Error : " & exc.ToString)
-            FinTrace(Me.GetType.ToString, "Test")
+            TraceHelp.FinTrace(Me.GetType.ToString, "Test")
             Throw exc
 
         Finally
@@ -362,9 +362,9 @@ Friend Class AU3x8104
             document = Nothing
         End Try
         ' Trace
-        FinTrace(Me.GetType.ToString, "Test", "Ok")
+        TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
 
-        Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     ''' <summary>
@@ -372,30 +372,30 @@ Friend Class AU3x8104
     ''' files. Each later step runs only if the steps before it reported Ready.
     ''' </summary>
     Public Overrides Function TestComplete() As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
-        DebutTrace(Me.GetType.ToString, "TestComplete")
+        TraceHelp.DebutTrace(Me.GetType.ToString, "TestComplete")
         Dim state As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
         Try
             '-----------------------------------------------
             ' Remise en état des paramètres d'Office
             '-----------------------------------------------
             state = My.Component.TestComplete.CommonTasks(Resources, False)
-            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' Only NotReady triggers a cleanup of open files in the working and source
                 ' folders. Any other non-Ready state is returned without it.
-                If state.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.NotReady Then
+                If state.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     ' Tentative de fermeture des documents ouverts dans l'application Jalralor 
                     ' dans un dossier Source ou Working
                     Dim closeState As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Me.Resources, False), Resources)
                     ' If the cleanup fails, its state is returned in place of the original
                     ' one.
-                    If closeState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
-                        FinTrace(Me.GetType.ToString, "TestComplete")
+                    If closeState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return closeState
                     End If
                 End If
 
-                FinTrace(Me.GetType.ToString, "TestComplete")
+                TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return state
             Else
 
@@ -412,8 +412,8 @@ Friend Class AU3x8104
                 state = My.Component.TestComplete.CloseOtherFiles(Resources)
                 ' A failure here leaves the user parameters unrestored, because the return
                 ' comes before that step.
-                If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
-                    FinTrace(Me.GetType.ToString, "TestComplete")
+                If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                    TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                     Return state
                 End If
 
@@ -425,32 +425,32 @@ Friend Class AU3x8104
                 state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Me.Resources), Paths(Me.Resources, False), Me.Resources)
                 ' This is the second attempt at closing files in these folders, after the
                 ' working file and other files were closed above.
-                If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
-                    FinTrace(Me.GetType.ToString, "TestComplete")
+                If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                    TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                     Return state
                 End If
 
                 'SF Elements communs
                 state = My.Component.TestComplete.FinalTasks(Resources)
-                If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
-                    FinTrace(Me.GetType.ToString, "TestComplete")
+                If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                    TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                     Return state
                 End If
 
             End If
         Catch appException As TelbeFen.Common.Exceptions.WindowsApplicationException
-            FinTrace(Me.GetType.ToString, "TestComplete")
+            TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw
 
         Catch ex As Exception
             Dim exc As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
             exc.ErrorNumber = enuExceptionNumber.AU3x8104_TestComplete_Error
             System.Diagnostics.Trace.TraceError("Error : " & exc.ToString)
-            FinTrace(Me.GetType.ToString, "TestComplete")
+            TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw exc
         End Try
         ' Trace
-        FinTrace(Me.GetType.ToString, "TestComplete")
+        TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
 
         Return MyBase.TestComplete()
     End Function
@@ -467,7 +467,7 @@ Friend Class AU3x8104
         ' user opened.
         Dim bClosedDoc As Boolean = False
 
-        DebutTrace(Me.GetType.ToString, "RestoreOptionsWord104")
+        TraceHelp.DebutTrace(Me.GetType.ToString, "RestoreOptionsWord104")
         Try
             ' Test d'un document ouvert. S'il n'y en a pas un nouveau est crée
             If My.Component.ApplicationManager.Application.Documents.Count = 0 Then
@@ -503,20 +503,20 @@ Friend Class AU3x8104
             If bClosedDoc Then document.Close(Microsoft.Office.Interop.Word.WdSaveOptions.wdDoNotSaveChanges)
 
         Catch appException As TelbeFen.Common.Exceptions.WindowsApplicationException
-            FinTrace(Me.GetType.ToString, "RestoreOptionsWord104")
+            TraceHelp.FinTrace(Me.GetType.ToString, "RestoreOptionsWord104")
             Throw
         Catch ex As Exception
             Dim exc As New WindowsApplicationException("Une erreur est survenue durant la phase du restauration des paramètres", ex)
             exc.ErrorNumber = enuExceptionNumber.AU3x8104_RestoreOptionsWord104_Error
             System.Diagnostics.Trace.TraceError("Error : " & exc.ToString)
-            FinTrace(Me.GetType.ToString, "RestoreOptionsWord104")
+            TraceHelp.FinTrace(Me.GetType.ToString, "RestoreOptionsWord104")
             Throw exc
         Finally
             ' Only the local reference is cleared here; the temporary document is closed
             ' inside the Try, just above.
             document = Nothing
         End Try
-        FinTrace(Me.GetType.ToString, "RestoreOptionsWord104")
+        TraceHelp.FinTrace(Me.GetType.ToString, "RestoreOptionsWord104")
     End Sub
 
 #End Region

@@ -83,7 +83,7 @@ Class AU3x8105
             End If
 
             'Vider le dossier des fichiers temporaires
-            Component.FileSystem.EmptyTheFolder(Me.Paths(Me.Resources, False))
+            Client.Plugin.Base.Component.FileSystem.EmptyTheFolder(Me.Paths(Me.Resources, False))
 
             'Tâches communes
             My.Component.PreInit.CommonTasks(Me.Resources.ApplicationProcessName, Me.Resources, Nothing)
@@ -115,18 +115,18 @@ Class AU3x8105
     Public Overrides Function Init() As AssignedUnit.ReadyState
         'Entrée dans la méthode   -------------------------------------------
         Tools.TraceHelp.DebutTrace(Me.GetType.ToString(), "Init")
-        Dim oFileInfos As Component.FileInfos
+        Dim oFileInfos As Client.Plugin.Base.Component.FileInfos
         Try
             '1.Copie des fichiers sources dans le dossier de travail
-            Dim oFolderInfos As New Component.FolderInfos
+            Dim oFolderInfos As New Client.Plugin.Base.Component.FolderInfos
             oFolderInfos.SourceFolder = Me.Paths.SourceFilePath
             oFolderInfos.DestinationFolder = Me.Paths.WorkingFolder(Me.Resources)
             ' The destination name read from File_DestinationName_1 must be the same name used
             ' to open the file below and to find it again in PreTest.
-            oFileInfos = New Component.FileInfos(Me.Resources.GetStringValue("File_SourceName_1"), _
+            oFileInfos = New Client.Plugin.Base.Component.FileInfos(Me.Resources.GetStringValue("File_SourceName_1"), _
                                                  Me.Resources.GetStringValue("File_DestinationName_1"))
             oFolderInfos.FileInfosList.Add(oFileInfos)
-            Component.FileSystem.FileCopy(oFolderInfos)
+            Client.Plugin.Base.Component.FileSystem.FileCopy(oFolderInfos)
 
             '2.Ouvrir le fichier dans Word
             Me.document = My.Component.ApplicationManager.Application.Documents.Open( _
@@ -366,7 +366,7 @@ Class AU3x8105
                 ' Only an Error state closes the files in the working and temporary folders
                 ' before returning; other non-Ok states return with those files left as they
                 ' are.
-                If oResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.[Error] Then
+                If oResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
 
                     'Fermer tous les fichiers / TaskManager
                     Dim result As AssignedUnit.ReadyState = _

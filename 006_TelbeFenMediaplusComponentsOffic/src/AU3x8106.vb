@@ -109,7 +109,7 @@ Partial Friend Class AU3x8106
             Dim rdsWordCheck As AssignedUnit.ReadyState = My.Component.PreInit.IsValidApplication(Me.Resources)
             ' Returning here skips both emptying the working folder and saving the user
             ' parameters, so nothing on disk or in settings has changed yet.
-            If (rdsWordCheck.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (rdsWordCheck.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return rdsWordCheck
             End If
@@ -230,7 +230,7 @@ Partial Friend Class AU3x8106
         Try
             ' Lancement d’actions communes en cliquant OK pour le viewincorrect
             Dim rdsPreTest As AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks(Me.Resources, False)
-            If rdsPreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If rdsPreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return rdsPreTest
             End If
@@ -241,35 +241,35 @@ Partial Friend Class AU3x8106
             'Récupération et activation du document
             rdsPreTest =
             My.Component.PreTest.GetDocument(Me.Resources, Me.document, Me.Paths.WorkingFile(Resources, CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1")), Me.Paths)
-            If rdsPreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If rdsPreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return rdsPreTest
             End If
 
             ' Vérification afin de savoir si le document est actif
             rdsPreTest = My.Component.PreTest.IsDocumentActive(Me.Resources, Me.document)
-            If rdsPreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If rdsPreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return rdsPreTest
             End If
 
             'vérification du viweincorrect
             rdsPreTest = My.Component.PreTest.ViewIncorrect(Me.Resources)
-            If rdsPreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If rdsPreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return rdsPreTest
             End If
 
             ' Vérification de l’existence des signets
             rdsPreTest = My.Component.PreTest.BookmarkExists(Me.Resources, Me.document, New String() {"e01", "s01", "s02", "s03", "s04"})
-            If rdsPreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If rdsPreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return rdsPreTest
             End If
 
             'Vérification de l’existence des éléments QUESTION et FIN dans le document
             rdsPreTest = Me.hasTextCorrect(Me.Resources, Me.document)
-            If rdsPreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If rdsPreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return rdsPreTest
             End If
@@ -322,18 +322,18 @@ Partial Friend Class AU3x8106
             ' Lancement d'actions communes avant la gestion de la sauvegarde des fichiers
             Dim rsFiles As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(
                 Me.Resources, False)
-            If (rsFiles.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (rsFiles.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 ' Only an IncorrectFromBusinessRules result closes the files in the working
                 ' folders before returning. Any other non-Ready result returns at once and
                 ' leaves them open. If that closing fails, its state is returned in place of
                 ' rsFiles.
-                If (rsFiles.ReadyState = AssignedUnit.ReadyState.EnuReadyState.IncorrectFromBusinessRules) Then
+                If (rsFiles.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko) Then
                     ' rekuperation de fichier sources non enregistrés
                     Dim rsCloseFiles As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(
                         Me.Paths.WorkingFolder(Me.Resources),
                         Me.Paths(Me.Resources, False),
                         Me.Resources)
-                    If (rsCloseFiles.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+                    If (rsCloseFiles.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return rsCloseFiles
                     End If
@@ -351,7 +351,7 @@ Partial Friend Class AU3x8106
 
             ' Fermeture de tous les fichiers des autres applications
             rsFiles = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If (rsFiles.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (rsFiles.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return rsFiles
             End If
@@ -362,14 +362,14 @@ Partial Friend Class AU3x8106
             ' folder is closed.
             rsFiles = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources),
                 Me.Paths(Me.Resources, False), Me.Resources)
-            If (rsFiles.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (rsFiles.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return rsFiles
             End If
 
             ' Appel des tâches communes
             rsFiles = My.Component.TestComplete.FinalTasks(Resources)
-            If (rsFiles.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (rsFiles.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return rsFiles
             End If
@@ -409,5 +409,37 @@ Partial Friend Class AU3x8106
 #Region "Members"
 #End Region
 
+
+    ''' <summary>
+    ''' Vérifie que les éléments QUESTION et FIN du fichier d'exercice sont toujours dans le
+    ''' document ; sinon l'unité doit être recommencée.
+    ''' </summary>
+    Private Function hasTextCorrect(ByVal resources As Client.Plugin.Base.V1.ResourceManager, ByVal document As Microsoft.Office.Interop.Word.Document) As ReadyState
+        Dim messageBoxContent As Client.Plugin.Base.V1.Forms.MessageBoxContent
+        TraceHelp.DebutTrace(Me.GetType().ToString, "hasTextCorrect")
+        Try
+            Dim text As String = document.Content.Text
+            If Not text.Contains("QUESTION") OrElse Not text.Contains("FIN") Then
+                messageBoxContent = New Client.Plugin.Base.V1.Forms.MessageBoxContent()
+                messageBoxContent.Message = resources.GetStringValue("General_Message_D")
+                messageBoxContent.Title = resources.GetStringValue("MessageBox_Title_Warning")
+                messageBoxContent.Buttons = MessageBoxButtons.OK
+                messageBoxContent.Icon = MessageBoxIcon.Warning
+                TraceHelp.FinTrace(Me.GetType().ToString, "hasTextCorrect", "ShowDialogAndStartAgain")
+                Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndStartAgain, messageBoxContent)
+            End If
+            TraceHelp.FinTrace(Me.GetType().ToString, "hasTextCorrect", "Ok")
+            Return New ReadyState(ReadyState.EnuReadyState.Ok)
+        Catch ex As WindowsApplicationException
+            TraceHelp.FinTrace(Me.GetType().ToString, "hasTextCorrect")
+            Throw
+        Catch ex As Exception
+            Dim err As New WindowsApplicationException("Une erreur est survenue durant la vérification des balises QUESTION et FIN de la classe : " & Me.GetType().ToString, ex)
+            err.ErrorNumber = enuExceptionNumber.AU3x8106_hasTextCorrect_Error
+            Trace.TraceError("Error : " & err.ToString)
+            TraceHelp.FinTrace(Me.GetType().ToString, "hasTextCorrect")
+            Throw err
+        End Try
+    End Function
 
 End Class

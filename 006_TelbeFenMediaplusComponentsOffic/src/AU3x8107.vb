@@ -122,7 +122,7 @@ Friend Class AU3x8107
             rs = My.Component.PreInit.IsValidApplication(Resources)
             ' Returning here skips emptying the working folder, so nothing is deleted when the
             ' application check fails.
-            If rs.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If rs.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return rs
             End If
@@ -251,7 +251,7 @@ Friend Class AU3x8107
             rs = My.Component.PreTest.CommonTasks(Resources, False)
             ' PreTest stops at the first check that is not Ready and returns that state. The
             ' base PreTest runs only when every check passes.
-            If rs.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If rs.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rs
             End If
@@ -267,13 +267,13 @@ Friend Class AU3x8107
             ' Activer un document
 
             rs = My.Component.PreTest.GetDocument(Resources, document, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If rs.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If rs.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rs
             End If
 
             rs = My.Component.PreTest.IsDocumentActive(Resources, document)
-            If rs.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If rs.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rs
             End If
@@ -281,14 +281,14 @@ Friend Class AU3x8107
 
             ' On failure the view check runs a second time to build the return value, so the
             ' state returned comes from that second call, not from the one tested here.
-            If My.Component.PreTest.ViewIncorrect(Resources).ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If My.Component.PreTest.ViewIncorrect(Resources).ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return My.Component.PreTest.ViewIncorrect(Resources)
             End If
 
             'verifier que le fichier de controle contien TOUT les signets
 
-            If My.Component.PreTest.BookmarkExists(Resources, document, New String() {"e01"}).ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If My.Component.PreTest.BookmarkExists(Resources, document, New String() {"e01"}).ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return My.Component.PreTest.BookmarkExists(Resources, document, New String() {"e01"})
             End If
@@ -296,7 +296,7 @@ Friend Class AU3x8107
 
             ' Numbering is checked through documentManager, the same instance for the whole
             ' life of this object. A failing result is again produced by a second call.
-            If My.Component.PreTest.IsNumberparagraphOK(Resources, document, documentManager).ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If My.Component.PreTest.IsNumberparagraphOK(Resources, document, documentManager).ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return My.Component.PreTest.IsNumberparagraphOK(Resources, document, documentManager)
             End If
@@ -339,15 +339,15 @@ Friend Class AU3x8107
             rs = My.Component.TestComplete.CommonTasks(Resources)
             ' Restoring settings and closing files below is skipped whenever the common checks
             ' are not Ready.
-            If rs.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If rs.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 ' Only NotReady closes the files left in the working and source folders before
                 ' returning. Any other non-Ready state returns at once and leaves them open.
-                If rs.ReadyState = AssignedUnit.ReadyState.enuReadyState.NotReady Then
+                If rs.ReadyState = AssignedUnit.ReadyState.enuReadyState.Ko Then
                     ' -- Le traitement de fin de classe est bloqué par le test du développeur
                     ' je referme tous les documents dans le dossier de travail
                     ' Executons les actions de fermeture des fichiers et dossier créés
-                    Dim rsClose As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFilePath(Resources, False), Resources)
-                    If rsClose.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ready Then
+                    Dim rsClose As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFolder(Resources, False), Resources)
+                    If rsClose.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return rsClose
                     End If
@@ -368,7 +368,7 @@ Friend Class AU3x8107
             My.Component.TestComplete.CloseWorkingFile(Resources, 1) 'close the working document 
 
             rs = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If rs.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If rs.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return rs
             End If
@@ -378,8 +378,8 @@ Friend Class AU3x8107
 
 
             ' Executons les actions de fermeture des fichiers et dossier créés
-            rs = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFilePath(Resources, False), Resources)
-            If rs.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ready Then
+            rs = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFolder(Resources, False), Resources)
+            If rs.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return rs
             End If
@@ -387,7 +387,7 @@ Friend Class AU3x8107
             ' Final tasks run last, only after every file in the working and source folders
             ' has been closed.
             rs = My.Component.TestComplete.FinalTasks(Resources)
-            If rs.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If rs.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return rs
             End If

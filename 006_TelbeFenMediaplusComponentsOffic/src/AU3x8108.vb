@@ -305,7 +305,7 @@ Friend Class AU3x8108
             If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' On DisplayDialogAndCloseActivity the working files are closed before
                 ' returning. The saved parameters are not restored on this path.
-                If state.ReadyState = ReadyState.EnuReadyState.DisplayDialogAndCloseActivity Then
+                If state.ReadyState = ReadyState.EnuReadyState.Ko Then
                     Dim closeState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources),
                                                                                                      Me.Paths(Me.Resources, False),
                                                                                                      Me.Resources)
@@ -377,7 +377,7 @@ Friend Class AU3x8108
     ''' <param name="currentResources">Instance d'une classe représentant les méthodes spécifiques à l'unité d'enseignement</param>
     ''' <param name="document">Instance d'une classe représentant le document courant</param>
     ''' <returns>ReadyState contenant le résultat de la méthode</returns>
-    Private Function ModifiedDocument(currentResources As ResourceManager, document As Microsoft.Office.Interop.Word.Document) As ReadyState
+    Private Function ModifiedDocument(currentResources As Client.Plugin.Base.V1.ResourceManager, document As Microsoft.Office.Interop.Word.Document) As ReadyState
         Dim content As New MessageBoxContent
         Dim ribbonWindow As System.Windows.Automation.AutomationElement = Nothing
         Dim ribbon As System.Windows.Automation.AutomationElement = Nothing
@@ -443,7 +443,7 @@ Friend Class AU3x8108
                 ' the one expected step, so the step restarts with a warning.
                 If undoElements.Count > 1 Then
                     TraceHelp.FinTrace(Me.GetType.ToString, "ModifiedWorkbook", "ShowDialogAndStartAgain")
-                    Return New ReadyState(ReadyState.EnuReadyState.DisplayDialogAndStartAgain, content)
+                    Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndStartAgain, content)
                 End If
 
                 ' Exactly one history entry is accepted only if its text equals the expected
@@ -451,7 +451,7 @@ Friend Class AU3x8108
                 ' learner did something else and must start again.
                 If undoElements.Count = 1 AndAlso Not lastAction = ResourceManager.GetLastAction(My.Component.ApplicationManager.GetUILanguage) Then
                     TraceHelp.FinTrace(Me.GetType.ToString, "ModifiedWorkbook", "ShowDialogAndStartAgain")
-                    Return New ReadyState(ReadyState.EnuReadyState.DisplayDialogAndStartAgain, content)
+                    Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndStartAgain, content)
                 End If
 
             End If

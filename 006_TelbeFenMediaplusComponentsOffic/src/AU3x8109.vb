@@ -4,7 +4,7 @@ Imports TelbeFen.Mediaplus.Client.Plugin.Base.Component
 Imports TelbeFen.Common
 Imports TelbeFen.Common.Exceptions
 Imports TelbeFen.Mediaplus.Client.Plugin.Base.V1
-Imports TelbeFen.Mediaplus.Components.Office.V2016.Word.My.Component
+Imports TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.My.Component
 Imports TelbeFen.Mediaplus.Client.Plugin.Interfaces
 Imports TelbeFen.Mediaplus.Client.Plugin.Base
 Imports TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.Tools
@@ -390,8 +390,8 @@ Friend Class AU3x8109
                 ' On renvoi un état non prêt avec la possibilité de relancer la fonction GetDocument109 (via un MessageBox)
                 msgContent.Message = resources.GetStringValue("General_Message_C")
                 msgContent.Title = resources.GetStringValue("MessageBox_Title_Warning")
-                msgContent.Buttons = Windows.Forms.MessageBoxButtons.OK
-                msgContent.Icon = Windows.Forms.MessageBoxIcon.Warning
+                msgContent.Buttons = System.Windows.Forms.MessageBoxButtons.OK
+                msgContent.Icon = System.Windows.Forms.MessageBoxIcon.Warning
                 TraceHelp.FinTrace(Me.GetType.ToString, MethodInfo.GetCurrentMethod.Name, "ShowDialogAndStartAgain")
                 ' This is not a failure. The caller shows the warning and runs the pretest again,
                 ' which gives the trainee a chance to reopen the document.

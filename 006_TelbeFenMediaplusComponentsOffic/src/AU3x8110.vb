@@ -61,7 +61,7 @@ Friend Class AU3x8110
             Dim returnReadyState As Base.AssignedUnit.ReadyState
 
             '[1er contrôle] Si le composant (processus WORD) n’est pas installé sur le poste client, alors exit.
-            returnReadyState = V2016.Word.My.Component.PreInit.IsValidApplication(Me.Resources)
+            returnReadyState = V2016.Word.AssignedUnits.My.Component.PreInit.IsValidApplication(Me.Resources)
             ' The Word check runs first, so the working folder is emptied only when Word is
             ' available. Any early return leaves userParameters unset, and Init and TestComplete
             ' later use it.
@@ -75,7 +75,7 @@ Friend Class AU3x8110
             Base.Component.FileSystem.EmptyTheFolder(Paths.WorkingFolder(Resources))
 
             ' [3ème contrôle] Vérification du processus de la bonne version d’AA.
-            returnReadyState = V2016.Word.My.Component.PreInit.CommonTasks(Me.Resources.ApplicationProcessName, Me.Resources)
+            returnReadyState = V2016.Word.AssignedUnits.My.Component.PreInit.CommonTasks(Me.Resources.ApplicationProcessName, Me.Resources)
             ' Reached only after the working folder has been emptied, so returning here still
             ' leaves that folder empty.
             If Not returnReadyState.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
@@ -84,7 +84,7 @@ Friend Class AU3x8110
             End If
 
             ' [4ème action] Sauvegarde des paramètres utilisateurs (Style approprié, définition des styles, …)
-            userParameters = V2016.Word.My.Component.PreInit.SaveUserParameters(Me.Resources)
+            userParameters = V2016.Word.AssignedUnits.My.Component.PreInit.SaveUserParameters(Me.Resources)
 
         Catch Ex As Common.Exceptions.WindowsApplicationException
             ' Exceptions already of this type are rethrown unchanged so their error number is
@@ -134,19 +134,19 @@ Friend Class AU3x8110
             Base.Component.FileSystem.FileCopy(folderInfos)
 
             ' [Action] Ouverture du document de destination >>> Resources.HelperData.File_SourceName_1
-            Me.document = V2016.Word.My.Component.ApplicationManager.Application.Documents.Open(Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")))
+            Me.document = V2016.Word.AssignedUnits.My.Component.ApplicationManager.Application.Documents.Open(Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")))
             ' Makes the opened copy the active document before the initial view is set.
             Me.document.Activate()
 
             ' Init relies on PreInit having reached its last step, because userParameters, passed
             ' to SaveParamDocument below, is only set there.
-            V2016.Word.My.Component.Init.ManageInitialView(Paths)
+            V2016.Word.AssignedUnits.My.Component.Init.ManageInitialView(Paths)
 
             ' [Action] Sauvegarde des paramètres propres du document (style_appropriés)
-            V2016.Word.My.Component.Init.SaveParamDocument(userParameters)
+            V2016.Word.AssignedUnits.My.Component.Init.SaveParamDocument(userParameters)
 
 
-            V2016.Word.My.Component.Init.FinalTasks(Resources, Paths)
+            V2016.Word.AssignedUnits.My.Component.Init.FinalTasks(Resources, Paths)
         Catch Ex As Common.Exceptions.WindowsApplicationException
             Tools.TraceHelp.FinTrace(Me.GetType.ToString(), PROC_NAME)
             Throw
@@ -179,13 +179,13 @@ Friend Class AU3x8110
         Try
             Dim returnReadyState As Base.AssignedUnit.ReadyState
 
-            returnReadyState = V2016.Word.My.Component.TestComplete.CommonTasks(Me.Resources)
+            returnReadyState = V2016.Word.AssignedUnits.My.Component.TestComplete.CommonTasks(Me.Resources)
             If Not returnReadyState.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' KoUser is the only non-Ok state that triggers cleanup here. If that cleanup
                 ' fails, its state is returned instead of the one from CommonTasks.
-                If returnReadyState.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.KoUser Then
+                If returnReadyState.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     ' Fermer tout les fichiers dans les dossier de working et winword
-                    Dim returnedReadyState As Base.AssignedUnit.ReadyState = V2016.Word.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.WinWordApplicationPath, Me.Resources)
+                    Dim returnedReadyState As Base.AssignedUnit.ReadyState = V2016.Word.AssignedUnits.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.SourceFolder(Me.Resources), Me.Resources)
                     If returnedReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString(), PROC_NAME)
                         Return returnedReadyState
@@ -196,14 +196,14 @@ Friend Class AU3x8110
             End If
 
             ' [Action] Restauration des paramètres du document (S’il existe un document de paramètres restauration de tous les paramètres du document d’origine - document, styles, paragraphes, …)
-            V2016.Word.My.Component.TestComplete.RestoreParamDocument(userParameters)
+            V2016.Word.AssignedUnits.My.Component.TestComplete.RestoreParamDocument(userParameters)
 
             '[Action]  Fermeture du document de destination >>> Resources.HelperData.File_DestinationName_1
             '[Action]  Suppression du document de destination >>> Resources.HelperData.File_DestinationName_1
-            V2016.Word.My.Component.TestComplete.CloseWorkingFile(Me.Resources)
+            V2016.Word.AssignedUnits.My.Component.TestComplete.CloseWorkingFile(Me.Resources)
 
             '[Action]  Fermeture des autres instances de WinWord lancées par AA
-            returnReadyState = V2016.Word.My.Component.TestComplete.CloseOtherFiles(Me.Resources)
+            returnReadyState = V2016.Word.AssignedUnits.My.Component.TestComplete.CloseOtherFiles(Me.Resources)
             ' Document settings are restored while the working file is still open, before it is
             ' closed and deleted. A non-Ok result here returns before the user's own settings are
             ' restored.
@@ -213,17 +213,17 @@ Friend Class AU3x8110
             End If
 
             ' [Action] Restauration des paramètres de l’utilisateur (sauvegardés lors du 2 - PreInitComplete)
-            V2016.Word.My.Component.TestComplete.RestoreUserParameters(userParameters)
+            V2016.Word.AssignedUnits.My.Component.TestComplete.RestoreUserParameters(userParameters)
 
             ' [3ème action] Fermer tout les fichiers dans les dossier de working et winword
-            returnReadyState = V2016.Word.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.WinWordApplicationPath, Me.Resources)
+            returnReadyState = V2016.Word.AssignedUnits.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.SourceFolder(Me.Resources), Me.Resources)
             ' On a non-Ok result here, FinalTasks and the base TestComplete are skipped.
             If returnReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), PROC_NAME)
                 Return returnReadyState
             End If
 
-            returnReadyState = V2016.Word.My.Component.TestComplete.FinalTasks(Resources)
+            returnReadyState = V2016.Word.AssignedUnits.My.Component.TestComplete.FinalTasks(Resources)
             If returnReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), PROC_NAME)
                 Return returnReadyState
@@ -268,10 +268,10 @@ Friend Class AU3x8110
                                                                                                Convert.ToChar(97)) Then
                 mbContent.Message = resources.GetStringValue("General_Message_D")
                 mbContent.Title = resources.GetStringValue("MessageBox_Title_Warning")
-                mbContent.Buttons = Windows.Forms.MessageBoxButtons.OK
-                mbContent.Icon = Windows.Forms.MessageBoxIcon.Warning
+                mbContent.Buttons = System.Windows.Forms.MessageBoxButtons.OK
+                mbContent.Icon = System.Windows.Forms.MessageBoxIcon.Warning
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "IsTextBookmarkOK", "ShowDialogAndStartAgain")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.KoUser, mbContent)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko, mbContent)
             End If
             Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "IsTextBookmarkOK", "Ok")
             Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)

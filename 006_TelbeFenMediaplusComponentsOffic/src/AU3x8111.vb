@@ -87,7 +87,7 @@ Friend Class AU3x8111
 
             'tasks specific
             '-----------------------------------
-            Base.Component.FileSystem.EmptyTheFolder(Paths.TempFilePath(Resources, False))
+            Base.Component.FileSystem.EmptyTheFolder(Paths.SourceFolder(Resources, False))
 
             'tasks common
             '-----------------------------------
@@ -182,7 +182,7 @@ Friend Class AU3x8111
             ' This records the baseline theme of the working copy. It must run after Init has
             ' opened and activated that copy. If this phase is skipped, propertyThemeOffice
             ' stays Nothing when Test compares against it.
-            propertyThemeOffice = officeTheme.GetArrayPropertiesTheme(My.Component.ApplicationManager.Application.ActiveDocument.DocumentTheme)
+            propertyThemeOffice = officeTheme.getPropertiesTheme(My.Component.ApplicationManager.Application.ActiveDocument.DocumentTheme)
 
         Catch exc As WindowsApplicationException
             Tools.TraceHelp.FinTrace(Me.[GetType].ToString, "InitComplete")
@@ -280,7 +280,7 @@ Friend Class AU3x8111
             ' Reads ActiveDocument rather than the document opened in Init, so this relies on
             ' PreTest having confirmed the working document is the active one.
             Document = My.Component.ApplicationManager.Application.ActiveDocument
-            myArrayPropertiesTheme = officeTheme.GetArrayPropertiesTheme(Document.DocumentTheme)
+            myArrayPropertiesTheme = officeTheme.getPropertiesTheme(Document.DocumentTheme)
 
             ' Order matters here. A theme equal to the one recorded in InitComplete is
             ' reported as unchanged (SRF) before the target theme is checked. Only a changed
@@ -335,8 +335,8 @@ Friend Class AU3x8111
             If readyStateTestComplete.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 'Not ready : Try to close all the working file and the source file(just in case)
-                If readyStateTestComplete.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.NotReady Then
-                    Dim readyStateCloseFiles = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Resources), Me.Paths.TempFilePath(Resources, False), Me.Resources)
+                If readyStateTestComplete.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                    Dim readyStateCloseFiles = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Resources), Me.Paths.SourceFolder(Resources, False), Me.Resources)
 
                     'If cannot closeAllFilesInJalralorFolders(because of dialog), the final result has to be the dialog.
                     If readyStateCloseFiles.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
@@ -372,7 +372,7 @@ Friend Class AU3x8111
 
             'delete all the files in the temp folders (working folder and file Path)
             'and for each file, delete all the bakup files (code added for J-284, but copied from the plugin school)
-            readyStateTestComplete = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Resources), Me.Paths.TempFilePath(Resources, False), Me.Resources)
+            readyStateTestComplete = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Resources), Me.Paths.SourceFolder(Resources, False), Me.Resources)
 
             If readyStateTestComplete.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.[GetType].ToString, "TestComplete")

@@ -79,7 +79,7 @@ Class AU3x8112
             Dim FunctionReturnValue As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.PreInit.IsValidApplication(Me.Resources)
             ' Returning here skips emptying the tmp folder and saving the user parameters, so
             ' userParameters stays Nothing; TestComplete restores from that field.
-            If FunctionReturnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.SUCCESS Then
+            If FunctionReturnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
 
                 Return FunctionReturnValue
@@ -253,7 +253,7 @@ Class AU3x8112
             ' Each check returns at the first non-success state, so the order matters: the
             ' document is fetched before it is checked for activation, view, bookmarks and
             ' numbering.
-            If ReturnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.SUCCESS Then
+            If ReturnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 'Tracage de la fin de la méthode
                 TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
@@ -266,7 +266,7 @@ Class AU3x8112
 
             'OUVERTURE DU DOCUMENT DE TRAVAIL
             ReturnValue = My.Component.PreTest.GetDocument(Me.Resources, Me.document, Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Me.Paths)
-            If ReturnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.SUCCESS Then
+            If ReturnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 'Tracage de la fin de la méthode
                 TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
@@ -276,7 +276,7 @@ Class AU3x8112
 
             'VERIFICATION ACTIVATION DOCUMENT
             ReturnValue = My.Component.PreTest.IsDocumentActive(Me.Resources, Me.document)
-            If ReturnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.SUCCESS Then
+            If ReturnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 'Tracage de la fin de la méthode
                 TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
@@ -286,7 +286,7 @@ Class AU3x8112
 
             'VERIFICATION DU MODE AFFICHAGE
             ReturnValue = My.Component.PreTest.ViewIncorrect(Me.Resources)
-            If ReturnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.SUCCESS Then
+            If ReturnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Tracage de la fin de la méthode
                 TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return ReturnValue
@@ -296,7 +296,7 @@ Class AU3x8112
             ReturnValue = My.Component.PreTest.BookmarkExists(Me.Resources, Document, New String() {"e01", "s01"})
             ' Both bookmarks e01 and s01 are checked in one call; a missing one stops PreTest
             ' before the numbering check.
-            If ReturnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.SUCCESS Then
+            If ReturnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 'Tracage de la fin de la méthode
                 TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
@@ -307,7 +307,7 @@ Class AU3x8112
 
             'VERIFICATION DE LA NUMEROTATION
             ReturnValue = My.Component.PreTest.IsNumberparagraphOK(Me.Resources, Document, Me.documentManager)
-            If ReturnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.SUCCESS Then
+            If ReturnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 'Tracage de la fin de la méthode
                 TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
@@ -357,17 +357,17 @@ Class AU3x8112
 
             'TACHES COMMUNES
             Dim ReturnValue As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Resources, False)
-            If ReturnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.SUCCESS Then
+            If ReturnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' Only a FAILED state closes every file in the working and tmp folders; any
                 ' other non-success state returns at once and leaves the files open.
-                If ReturnValue.ReadyState = AssignedUnit.ReadyState.EnuReadyState.FAILED Then
+                If ReturnValue.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
 
                     'Fermeture de tous les documents ouverts par le plugin
                     Dim RV As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths(Resources, False), Me.Resources)
                     ' If closing the files does not succeed, its state is returned in place of
                     ' the FAILED state from CommonTasks.
-                    If RV.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.SUCCESS Then
+                    If RV.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                         'Tracage de la fin de la méthode
                         TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
@@ -394,7 +394,7 @@ Class AU3x8112
             ' The document parameters are restored and working file 1 is closed before the
             ' other documents are closed; a failure here returns before the user parameters
             ' are restored.
-            If ReturnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.SUCCESS Then
+            If ReturnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 'Tracage de la fin de la méthode
                 TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
@@ -410,7 +410,7 @@ Class AU3x8112
             ReturnValue = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths(Me.Resources, False), Me.Resources)
             ' This runs after the user parameters are restored, so a failure here leaves Word
             ' with the user's settings but some files possibly still open.
-            If ReturnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.SUCCESS Then
+            If ReturnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 'Tracage de la fin de la méthode
                 TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
@@ -420,7 +420,7 @@ Class AU3x8112
 
             'TACHES DE FIN
             ReturnValue = My.Component.TestComplete.FinalTasks(Resources)
-            If ReturnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.SUCCESS Then
+            If ReturnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 'Tracage de la fin de la méthode
                 TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")

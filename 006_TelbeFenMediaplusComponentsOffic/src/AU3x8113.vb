@@ -77,11 +77,11 @@ Friend Class AU3x8113
         CPWT.TraceHelp.DebutTrace(Me.GetType.ToString(), "PreInit")
 
         Try
-            Dim ir = CPW.My.Component.PreInit.IsValidApplication(Me.Resources)
+            Dim ir = CPW.AssignedUnits.My.Component.PreInit.IsValidApplication(Me.Resources)
 
             ' An invalid application returns here before the folder is emptied. Nothing on
             ' disk changes in that case.
-            If ir.ReadyState <> AssignedUnit.ReadyState.enuReadyState.OK Then
+            If ir.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return ir
             End If
@@ -90,11 +90,11 @@ Friend Class AU3x8113
             ' are not reopened.
             EF.EmptyTheFolder(Me.Paths(Me.Resources, False))
 
-            CPW.My.Component.PreInit.CommonTasks(Me.Resources.ApplicationProcessName, Me.Resources, Nothing)
+            CPW.AssignedUnits.My.Component.PreInit.CommonTasks(Me.Resources.ApplicationProcessName, Me.Resources, Nothing)
 
             ' Must run after CommonTasks and before Init changes any Word settings. Otherwise
             ' the values saved here would not be the learner's own.
-            Me.userParameters = CPW.My.Component.PreInit.SaveUserParameters(Me.Resources)
+            Me.userParameters = CPW.AssignedUnits.My.Component.PreInit.SaveUserParameters(Me.Resources)
 
         Catch ex As EB.WindowsApplicationException
             CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
@@ -141,16 +141,16 @@ Friend Class AU3x8113
 
             ' The path is built from the same resource name used for the copy's destination.
             ' Both must use the same key for the opened file to be the copy.
-            Me.document = CPW.My.Component.ApplicationManager.Application.Documents.Open(Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")))
+            Me.document = CPW.AssignedUnits.My.Component.ApplicationManager.Application.Documents.Open(Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")))
 
             ' Activated so that the view and parameter calls below act on this document.
             Me.document.Activate()
 
-            CPW.My.Component.Init.ManageInitialView(Paths)
+            CPW.AssignedUnits.My.Component.Init.ManageInitialView(Paths)
 
-            CPW.My.Component.Init.SaveParamDocument(Me.userParameters)
+            CPW.AssignedUnits.My.Component.Init.SaveParamDocument(Me.userParameters)
 
-            CPW.My.Component.Init.FinalTasks(Me.Resources, Me.Paths)
+            CPW.AssignedUnits.My.Component.Init.FinalTasks(Me.Resources, Me.Paths)
 
         Catch ex As EB.WindowsApplicationException
             CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "Init")
@@ -221,46 +221,46 @@ Friend Class AU3x8113
         CPWT.TraceHelp.DebutTrace(Me.GetType.ToString(), "PreTest")
 
         Try
-            iravm = CPW.My.Component.PreTest.CommonTasks(Me.Resources, False)
-            If iravm.ReadyState <> AssignedUnit.ReadyState.enuReadyState.OK Then
+            iravm = CPW.AssignedUnits.My.Component.PreTest.CommonTasks(Me.Resources, False)
+            If iravm.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return iravm
             End If
 
-            CPW.My.Component.ApplicationManager.Activate()
+            CPW.AssignedUnits.My.Component.ApplicationManager.Activate()
 
-            iravm = CPW.My.Component.PreTest.GetDocument(Me.Resources, document, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If iravm.ReadyState <> AssignedUnit.ReadyState.enuReadyState.OK Then
-                CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
-                Return iravm
-
-            End If
-
-            iravm = CPW.My.Component.PreTest.IsDocumentActive(Resources, document)
-            If iravm.ReadyState <> AssignedUnit.ReadyState.enuReadyState.OK Then
+            iravm = CPW.AssignedUnits.My.Component.PreTest.GetDocument(Me.Resources, document, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
+            If iravm.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return iravm
 
             End If
 
-            iravm = CPW.My.Component.PreTest.ViewIncorrect(Me.Resources)
-            If iravm.ReadyState <> AssignedUnit.ReadyState.enuReadyState.OK Then
+            iravm = CPW.AssignedUnits.My.Component.PreTest.IsDocumentActive(Resources, document)
+            If iravm.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
+                CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
+                Return iravm
+
+            End If
+
+            iravm = CPW.AssignedUnits.My.Component.PreTest.ViewIncorrect(Me.Resources)
+            If iravm.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return iravm
 
             End If
 
             ' Both bookmarks "e01" and "s01" are passed in one call.
-            iravm = CPW.My.Component.PreTest.BookmarkExists(Resources, document, {"e01", "s01"})
-            If iravm.ReadyState <> AssignedUnit.ReadyState.enuReadyState.OK Then
+            iravm = CPW.AssignedUnits.My.Component.PreTest.BookmarkExists(Resources, document, {"e01", "s01"})
+            If iravm.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return iravm
 
             End If
 
             ' Compared against the count stored in documentManager during InitComplete.
-            iravm = CPW.My.Component.PreTest.IsNumberparagraphOK(Resources, document, Me.documentManager)
-            If iravm.ReadyState <> AssignedUnit.ReadyState.enuReadyState.OK Then
+            iravm = CPW.AssignedUnits.My.Component.PreTest.IsNumberparagraphOK(Resources, document, Me.documentManager)
+            If iravm.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return iravm
 
@@ -268,8 +268,8 @@ Friend Class AU3x8113
 
             ' Compared against the theme snapshot from InitComplete, not against a fixed
             ' value.
-            iravm = CPW.My.Component.PreTest.isCorrectTheme(Resources, initThemeProperties, document.DocumentTheme)
-            If iravm.ReadyState <> AssignedUnit.ReadyState.enuReadyState.OK Then
+            iravm = CPW.AssignedUnits.My.Component.PreTest.isCorrectTheme(Resources, initThemeProperties, document.DocumentTheme)
+            If iravm.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return iravm
 
@@ -313,11 +313,11 @@ Friend Class AU3x8113
             ' When the result is NotOK, open files are closed first. A failed close takes
             ' precedence over the NotOK result. Any other non-OK state returns without closing
             ' anything.
-            iravm = CPW.My.Component.TestComplete.CommonTasks(Me.Resources, False)
-            If iravm.ReadyState <> AssignedUnit.ReadyState.enuReadyState.OK Then
-                If iravm.ReadyState = AssignedUnit.ReadyState.enuReadyState.NotOK Then
-                    Dim iravmClose As AssignedUnit.ReadyState = CPW.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Resources), Me.Paths(Me.Resources, False), Resources)
-                    If iravmClose.ReadyState <> AssignedUnit.ReadyState.enuReadyState.OK Then
+            iravm = CPW.AssignedUnits.My.Component.TestComplete.CommonTasks(Me.Resources, False)
+            If iravm.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
+                If iravm.ReadyState = AssignedUnit.ReadyState.enuReadyState.Ko Then
+                    Dim iravmClose As AssignedUnit.ReadyState = CPW.AssignedUnits.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Resources), Me.Paths(Me.Resources, False), Resources)
+                    If iravmClose.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                         CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                         Return iravmClose
                     End If
@@ -327,30 +327,30 @@ Friend Class AU3x8113
             End If
 
             ' Runs while the working file is still open, before it is closed on the next line.
-            CPW.My.Component.TestComplete.RestoreParamDocument(Me.userParameters)
+            CPW.AssignedUnits.My.Component.TestComplete.RestoreParamDocument(Me.userParameters)
 
-            CPW.My.Component.TestComplete.CloseWorkingFile(Me.Resources, 1)
+            CPW.AssignedUnits.My.Component.TestComplete.CloseWorkingFile(Me.Resources, 1)
 
-            iravm = CPW.My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If iravm.ReadyState <> AssignedUnit.ReadyState.enuReadyState.OK Then
+            iravm = CPW.AssignedUnits.My.Component.TestComplete.CloseOtherFiles(Me.Resources)
+            If iravm.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return iravm
             End If
 
             ' Restores the settings saved in PreInit only after the working file and other
             ' files have been closed.
-            CPW.My.Component.TestComplete.RestoreUserParameters(Me.userParameters)
+            CPW.AssignedUnits.My.Component.TestComplete.RestoreUserParameters(Me.userParameters)
 
             ' Runs on the success path as well, so the working and step folders are left with
             ' no open files.
-            iravm = CPW.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Resources), Me.Paths(Me.Resources, False), Resources)
-            If iravm.ReadyState <> AssignedUnit.ReadyState.enuReadyState.OK Then
+            iravm = CPW.AssignedUnits.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Resources), Me.Paths(Me.Resources, False), Resources)
+            If iravm.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return iravm
             End If
 
-            iravm = CPW.My.Component.TestComplete.FinalTasks(Me.Resources)
-            If iravm.ReadyState <> AssignedUnit.ReadyState.enuReadyState.OK Then
+            iravm = CPW.AssignedUnits.My.Component.TestComplete.FinalTasks(Me.Resources)
+            If iravm.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return iravm
             End If

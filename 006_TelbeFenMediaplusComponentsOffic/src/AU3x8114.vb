@@ -58,7 +58,7 @@ Friend Class AU3x8114
          ' The folder is emptied only after the application check succeeds. A non-ready state
          ' returns before anything on disk is touched.
          Dim state As Plugin.Base.AssignedUnit.ReadyState = My.Component.PreInit.IsValidApplication(Me.Resources)
-         If state.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyForNextAssignedUnit Then
+         If state.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
             TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
             Return state
          End If
@@ -143,7 +143,7 @@ Friend Class AU3x8114
          ' checks after it do not run. Their order therefore decides which warning the learner
          ' sees.
          Dim state As Plugin.Base.AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks(Me.Resources, False)
-         If state.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyForNextAssignedUnit Then
+         If state.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
             TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
             Return state
          End If
@@ -153,42 +153,42 @@ Friend Class AU3x8114
 
          'Activate a document
          state = My.Component.PreTest.GetDocument(Resources, document, Paths.WorkingFile(Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Me.Paths)
-         If state.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyForNextAssignedUnit Then
+         If state.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
             TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
             Return state
          End If
 
          'Verify if Document is Active
          state = My.Component.PreTest.IsDocumentActive(Resources, document)
-         If state.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyForNextAssignedUnit Then
+         If state.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
             TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
             Return state
          End If
 
          'Click on correct view
          state = My.Component.PreTest.ViewIncorrect(Me.Resources)
-         If state.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyForNextAssignedUnit Then
+         If state.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
             TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
             Return state
          End If
 
          'Search pseudo-bookmarks
          state = My.Component.PreTest.BookmarkExists(Resources, document, New String() {"e01"})
-         If state.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyForNextAssignedUnit Then
+         If state.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
             TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
             Return state
          End If
 
          'Verify the text number in the document
          state = My.Component.PreTest.IsNumberparagraphOK(Resources, document, documentManager)
-         If state.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyForNextAssignedUnit Then
+         If state.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
             TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
             Return state
          End If
 
          'Verify if Green Paragraph
          state = GreenTextOK(Resources, document, documentManager.BookmarkText("s01").Replace(Convert.ToChar(224), Convert.ToChar(97)))
-         If state.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyForNextAssignedUnit Then
+         If state.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
             TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
             Return state
          End If
@@ -217,12 +217,12 @@ Friend Class AU3x8114
       Try
 
          Dim state As Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Me.Resources, False)
-         If state.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyForNextAssignedUnit Then
+         If state.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
             ' On Abort, the files in the working folders are still closed before returning. If
             ' that closing fails, its state is returned instead of Abort.
-            If state.ReadyState = Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Abort Then
+            If state.ReadyState = Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                Dim closeState As Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths(Me.Resources), Me.Resources)
-               If closeState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyForNextAssignedUnit Then
+               If closeState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                   TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                   Return closeState
                End If
@@ -240,7 +240,7 @@ Friend Class AU3x8114
          My.Component.TestComplete.CloseWorkingFile(Me.Resources, 1)
 
          state = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-         If state.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyForNextAssignedUnit Then
+         If state.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Return state
          End If
@@ -248,14 +248,14 @@ Friend Class AU3x8114
          My.Component.TestComplete.RestoreUserParameters(Me.userParameters)
 
          state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths(Me.Resources), Me.Resources)
-         If state.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyForNextAssignedUnit Then
+         If state.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Return state
          End If
 
          'AU final
          state = My.Component.TestComplete.FinalTasks(Me.Resources)
-         If state.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyForNextAssignedUnit Then
+         If state.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Return state
          End If
@@ -304,7 +304,7 @@ Friend Class AU3x8114
             Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, content)
          End If
          TraceHelp.FinTrace(Me.GetType.ToString, "GreenTextOK", "Ok")
-         Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyForNextAssignedUnit)
+         Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
       Catch wae As Common.Exceptions.WindowsApplicationException
          TraceHelp.FinTrace(Me.GetType.ToString, "GreenTextOK")
          Throw

@@ -81,13 +81,13 @@ Friend Class AU3x8115
 		Try
 			' On any state but Ok, nothing is emptied or saved and userParameters stays Nothing.
 			oReadyState = My.Component.PreInit.IsValidApplication(Me.Resources)
-			If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyState_Ok Then
+			If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
 				Return oReadyState
 			End If
 
 			' empty the folder JalralorToolbox in visual appData
-            FileSystem.EmptyTheFolder(Paths.Jalralor_ToolBox(Me.Resources, False))
+            FileSystem.EmptyTheFolder(Paths.SourceFolder(Me.Resources, False))
 
 
             My.Component.PreInit.CommonTasks(Me.Resources.ApplicationProcessName, Me.Resources)
@@ -169,15 +169,15 @@ Friend Class AU3x8115
 
 			'cf spec de mise au point au niveau du testcomplete
 			oReadyState = My.Component.TestComplete.CommonTasks(Me.Resources)
-			If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyState_Ok Then
+			If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				' Files are still open in the Jalralor folders, so they are closed here; even when
 				' that works, the non-Ok state is still returned and the remaining steps are
 				' skipped.
-				If oReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.ReadyState_NotOkButOk2Continue Then
+				If oReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
 					'tous les fichiers ne sont pas fermés dans les répertoires jalralor, on ne peut pas supprimer le répertoire working, donc suppression de tous les fichiers
-					Dim oCloseReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Me.Resources), Paths.Jalralor_ToolBox(Me.Resources, False), Me.Resources)
+					Dim oCloseReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Me.Resources), Paths.SourceFolder(Me.Resources, False), Me.Resources)
 					' A failed close takes priority over the original state.
-					If oCloseReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyState_Ok Then
+					If oCloseReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 						TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
 						Return oCloseReadyState
 					End If
@@ -197,7 +197,7 @@ Friend Class AU3x8115
 
             ' Files other than the working file are still open; RestoreUserParameters and the
             ' folder cleanup are not reached on this path.
-            If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyState_Ok Then
+            If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return oReadyState
             End If
@@ -206,14 +206,14 @@ Friend Class AU3x8115
 
             ' Runs after the settings are restored, as the last check that nothing in the working
             ' or toolbox folder stays open.
-            oReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Me.Resources), Paths.Jalralor_ToolBox(Me.Resources, False), Me.Resources)
-            If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyState_Ok Then
+            oReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Me.Resources), Paths.SourceFolder(Me.Resources, False), Me.Resources)
+            If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return oReadyState
             End If
 
             oReadyState = My.Component.TestComplete.FinalTasks(Me.Resources)
-            If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyState_Ok Then
+            If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return oReadyState
             End If

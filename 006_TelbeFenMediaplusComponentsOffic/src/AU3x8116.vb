@@ -98,7 +98,7 @@ Friend Class AU3x8116
             preInitResult = My.Component.PreInit.IsValidApplication(Me.Resources)
             ' Returning here skips emptying the working folder and saving the user parameters, so
             ' a rejected application leaves both untouched.
-            If preInitResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If preInitResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return preInitResult
             End If
@@ -294,7 +294,7 @@ Friend Class AU3x8116
             preTestResult = My.Component.PreTest.CommonTasks(Me.Resources, False)
             ' Checks run in this order, and the first non-OK state is returned without running the
             ' rest. Later checks may therefore assume the earlier ones passed.
-            If (preTestResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If (preTestResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return preTestResult
             End If
@@ -306,13 +306,13 @@ Friend Class AU3x8116
             '   Vérification document et curseur
             '----------------------------------
             preTestResult = My.Component.PreTest.GetDocument(Me.Resources, Me.document, Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Me.Paths)
-            If (preTestResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If (preTestResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return preTestResult
             End If
 
             preTestResult = My.Component.PreTest.IsDocumentActive(Me.Resources, document)
-            If (preTestResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If (preTestResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return preTestResult
             End If
@@ -322,7 +322,7 @@ Friend Class AU3x8116
             '   Vérification : Vue correcte
             '----------------------------------
             preTestResult = My.Component.PreTest.ViewIncorrect(Resources)
-            If (preTestResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If (preTestResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return preTestResult
             End If
@@ -331,7 +331,7 @@ Friend Class AU3x8116
             '   Vérification : signets visibles
             '----------------------------------
             preTestResult = My.Component.PreTest.BookmarkExists(Me.Resources, Me.document, {"e01"})
-            If (preTestResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If (preTestResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return preTestResult
             End If
@@ -340,7 +340,7 @@ Friend Class AU3x8116
             '   Vérification : Nombre de sections
             '----------------------------------
             preTestResult = My.Component.PreTest.CountSectionOk(Resources, document, 1)
-            If (preTestResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If (preTestResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return preTestResult
             End If
@@ -419,7 +419,7 @@ Friend Class AU3x8116
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             '----------------------------------
@@ -431,7 +431,7 @@ Friend Class AU3x8116
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             result.Score = 100 ' L'AU est réussie. Le score maximum est par défaut de 100
             result.Message = Me.Resources.HtmlWellDone ' Message affiché si l'apprenant a correctement réussit l'AU : Exo bien fait
@@ -462,7 +462,7 @@ Friend Class AU3x8116
         '   Sortie correcte de la fonction
         '----------------------------------
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
 
@@ -480,15 +480,15 @@ Friend Class AU3x8116
             '   Tâches communes de fin de test
             '----------------------------------
             testCompleteResult = My.Component.TestComplete.CommonTasks(Me.Resources, False)
-            If (testCompleteResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If (testCompleteResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 ' Only a KO state triggers the emergency close of files in the working folders.
                 ' Any other non-OK state is returned with no cleanup. If the close itself fails,
                 ' its state replaces the original one.
-                If (testCompleteResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.KO) Then  ' En cas d'erreur
+                If (testCompleteResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko) Then  ' En cas d'erreur
                     ' The two working-folder paths differ only by the second argument, which is
                     ' the same one PreInit passes when emptying the folder.
                     Dim tmp As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.WorkingFolder(Me.Resources, False), Me.Resources)
-                    If tmp.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+                    If tmp.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return tmp
                     End If
@@ -513,7 +513,7 @@ Friend Class AU3x8116
             '   Fermeture des autres documents
             '----------------------------------
             testCompleteResult = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If (testCompleteResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If (testCompleteResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return testCompleteResult
             End If
@@ -527,13 +527,13 @@ Friend Class AU3x8116
             '   Vérification de la fermeture des fichiers
             '----------------------------------
             testCompleteResult = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.WorkingFolder(Me.Resources, False), Me.Resources)
-            If (testCompleteResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If (testCompleteResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return testCompleteResult
             End If
 
             testCompleteResult = My.Component.TestComplete.FinalTasks(Me.Resources)
-            If (testCompleteResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If (testCompleteResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return testCompleteResult
             End If

@@ -102,7 +102,7 @@ Friend Class AU3x8117
             End If
 
             'Vidage du dossier
-            Component.FileSystem.EmptyTheFolder(Paths(Resources))
+            Client.Plugin.Base.Component.FileSystem.EmptyTheFolder(Paths(Resources))
 
             'Sauvegarde des parametres utilisateur
             My.Component.PreInit.CommonTasks(Resources.ApplicationProcessName, Resources)
@@ -134,22 +134,22 @@ Friend Class AU3x8117
 
     Public Overrides Function Init() As AssignedUnit.ReadyState
         Tools.TraceHelp.DebutTrace(Me.GetType().ToString(), "Init")
-        Dim fileInfos As Component.FileInfos
+        Dim fileInfos As Client.Plugin.Base.Component.FileInfos
         Try
             'Copy the file - Le dossier de travail est répertorié dans Paths.WorkingFolder
 
-            Dim folderToCopy As New Component.FolderInfos()
+            Dim folderToCopy As New Client.Plugin.Base.Component.FolderInfos()
             folderToCopy.SourceFolder = Paths.SourceFilePath
             folderToCopy.DestinationFolder = Paths.WorkingFolder(Resources)
 
             ' The destination name comes from the key File_DestinationName_1. The same key is
             ' used when opening the file and again in PreTest, so all three must resolve to
             ' the same file.
-            fileInfos = New Component.FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
+            fileInfos = New Client.Plugin.Base.Component.FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
 
             folderToCopy.FileInfosList.Add(fileInfos)
 
-            Component.FileSystem.FileCopy(folderToCopy)
+            Client.Plugin.Base.Component.FileSystem.FileCopy(folderToCopy)
 
             'Open the file
             document = My.Component.ApplicationManager.Application.Documents.Open(Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")))
@@ -344,7 +344,7 @@ Friend Class AU3x8117
             ' Only the Er state triggers closing all files in the working folders. Any other
             ' non-Ok state is returned with no cleanup.
             If Not (returnValue.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok) Then
-                If returnValue.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Er Then
+                If returnValue.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     'Si une erreur se produit, refermer tous les fichiers ouvert et vider les dossiers utilisateur
                     '(Fichier utilisateurs,...)
                     Dim actionLocal As AssignedUnit.ReadyState =

@@ -157,7 +157,7 @@ Friend Class AU3x8119
                 Return resultat
             End If
 
-            'Active une fenêtre du processus word.exe (celle activée en l'occurence si plusieurs en cours)
+            'Active une fenêtre du processus Microsoft.Office.Interop.Word.exe (celle activée en l'occurence si plusieurs en cours)
             My.Component.ApplicationManager.Activate()
 
         Catch excBase As Exceptions.WindowsApplicationException
@@ -241,7 +241,7 @@ Friend Class AU3x8119
     ''' content controls. Returns False otherwise, and for any other document type check that
     ''' passes.
     ''' </summary>
-    Private Function isBasedOnTemplate(ByVal document As word.Document) As Boolean
+    Private Function isBasedOnTemplate(ByVal document As Microsoft.Office.Interop.Word.Document) As Boolean
 
         Dim pathTemplate As String = String.Empty
 
@@ -251,7 +251,7 @@ Friend Class AU3x8119
         TraceHelp.DebutTrace(Me.GetType().ToString(), "isBasedOnTemplate")
         Try
             'sinon le document serait basé sur un modèle type 'modèle de base(normal.dotm)' 
-            If document.Type <> word.WdDocumentType.wdTypeDocument Then
+            If document.Type <> Microsoft.Office.Interop.Word.WdDocumentType.wdTypeDocument Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "isBasedOnTemplate", "True")
                 Return True
             End If
@@ -259,12 +259,12 @@ Friend Class AU3x8119
             'Travail effectué sur la base d'un document créé depuis le modèle donné en exemple (cf ressource), Question 1.
             If document.ContentControls.Count = 2 Then
                 'Controle de contenu:  ID:= "zone de texte"
-                For Each insertion As word.ContentControl In document.ContentControls
-                    If insertion.Type = word.WdContentControlType.wdContentControlText Then
+                For Each insertion As Microsoft.Office.Interop.Word.ContentControl In document.ContentControls
+                    If insertion.Type = Microsoft.Office.Interop.Word.WdContentControlType.wdContentControlText Then
                         isContentControlText = True
                     End If
 
-                    If insertion.Type = word.WdContentControlType.wdContentControlGroup Then
+                    If insertion.Type = Microsoft.Office.Interop.Word.WdContentControlType.wdContentControlGroup Then
                         isContentControlCombo = True
                     End If
                 Next
@@ -294,7 +294,7 @@ Friend Class AU3x8119
 #End Region
 
 #Region "Member"
-    Private document As word.Document = Nothing
+    Private document As Microsoft.Office.Interop.Word.Document = Nothing
 #End Region
 
 #Region "Enumerations"

@@ -88,7 +88,7 @@ Friend Class AU3x8201
             objReadyState = My.Component.PreInit.IsValidApplication(Me.Resources)
             ' A non-READY state returns before the local folder is emptied and before the
             ' user's settings are saved, so userParameters stays Nothing.
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 #Region "Log de fin"
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
 #End Region
@@ -271,14 +271,14 @@ Friend Class AU3x8201
             objReadyState = My.Component.TestComplete.CommonTasks(Me.Resources, False)
             ' Any state other than READY ends the phase here, before the user's settings are
             ' restored or the working file is closed.
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Test de la valeur de retour
-                If objReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.RUNNING Then
+                If objReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     ' A RUNNING state gets one attempt to close the files in the working
                     ' folders; if that attempt is not READY its state is returned, otherwise
                     ' the RUNNING state from the common tasks is.
                     Dim objCloseReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths(Me.Resources), Me.Resources)
-                    If objCloseReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then
+                    If objCloseReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 #Region "Log de fin"
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
 #End Region
@@ -302,7 +302,7 @@ Friend Class AU3x8201
             'FERMETURE DES AUTRES FICHIERS
             '------------------------------------------------------------------------------------------------------------------------------
             objReadyState = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 #Region "Log de fin"
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
 #End Region
@@ -316,7 +316,7 @@ Friend Class AU3x8201
             'FERMETURE DES AUTRES FICHIERS
             '------------------------------------------------------------------------------------------------------------------------------
             objReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths(Me.Resources), Me.Resources)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 #Region "Log de fin"
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
 #End Region
@@ -326,7 +326,7 @@ Friend Class AU3x8201
             'TACHES ADMINISTRATIVES
             '------------------------------------------------------------------------------------------------------------------------------
             objReadyState = My.Component.TestComplete.FinalTasks(Me.Resources)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 #Region "Log de fin"
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
 #End Region

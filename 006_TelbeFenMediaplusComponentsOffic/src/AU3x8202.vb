@@ -82,7 +82,7 @@ Friend Class AU3x8202
         Try
 
             Dim valReadyState As AssignedUnit.ReadyState = My.Component.PreInit.IsValidApplication(Me.Resources)
-            If valReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If valReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' Every early return closes the trace first, so each DebutTrace has a matching
                 ' FinTrace.
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
@@ -202,7 +202,7 @@ Friend Class AU3x8202
 
         Try
             Dim valReadyState As ReadyState = My.Component.PreTest.CommonTasks(Me.Resources, False)
-            If valReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If valReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return valReadyState
             End If
@@ -212,19 +212,19 @@ Friend Class AU3x8202
             My.Component.ApplicationManager.Activate()
 
             valReadyState = My.Component.PreTest.GetDocument(Me.Resources, Me.document, Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Me.Paths)
-            If valReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If valReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return valReadyState
             End If
 
             valReadyState = My.Component.PreTest.IsDocumentActive(Me.Resources, Me.document)
-            If valReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If valReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return valReadyState
             End If
 
             valReadyState = My.Component.PreTest.ViewIncorrect(Me.Resources)
-            If valReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If valReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return valReadyState
             End If
@@ -232,7 +232,7 @@ Friend Class AU3x8202
             ' These bookmark names must exist in the practice file. If any is missing, PreTest
             ' returns a not-ready state.
             valReadyState = My.Component.PreTest.BookmarkExists(Me.Resources, Me.document, New String() {"e01", "s01", "s02"})
-            If valReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If valReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return valReadyState
             End If
@@ -240,7 +240,7 @@ Friend Class AU3x8202
             ' The paragraph count must still equal the value stored in InitComplete, or
             ' grading is refused.
             valReadyState = My.Component.PreTest.IsNumberparagraphOK(Me.Resources, Me.document, Me.docManager)
-            If valReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If valReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return valReadyState
             End If
@@ -272,13 +272,13 @@ Friend Class AU3x8202
 
         Try
             Dim valReadyState As ReadyState = My.Component.TestComplete.CommonTasks(Me.Resources, False)
-            If valReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If valReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' On Alert only, files in both working folders are closed before returning. If
                 ' that close fails, its state is returned instead of the Alert. Other
                 ' non-ready states return at once.
-                If valReadyState.ReadyState = ReadyState.EnuReadyState.Alert Then
+                If valReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
                     Dim valRS As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.WorkingFolder(Me.Resources, False), Me.Resources)
-                    If valRS.ReadyState <> ReadyState.EnuReadyState.Ready Then
+                    If valRS.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return valRS
                     End If
@@ -294,7 +294,7 @@ Friend Class AU3x8202
             My.Component.TestComplete.CloseWorkingFile(Me.Resources, 1)
 
             valReadyState = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If valReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If valReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return valReadyState
             End If
@@ -306,13 +306,13 @@ Friend Class AU3x8202
             ' This runs a second time on the normal path, after the settings are restored, for
             ' both working folders.
             valReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.WorkingFolder(Me.Resources, False), Me.Resources)
-            If valReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If valReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return valReadyState
             End If
 
             valReadyState = My.Component.TestComplete.FinalTasks(Me.Resources)
-            If valReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If valReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return valReadyState
             End If

@@ -87,7 +87,7 @@ Partial Friend Class AU3x8203
             Dim result As AssignedUnit.ReadyState
 
             result = My.Component.PreInit.IsValidApplication(Resources)
-            If Not result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return result
             End If
@@ -200,7 +200,7 @@ Partial Friend Class AU3x8203
             Dim result As AssignedUnit.ReadyState
 
             result = My.Component.PreTest.CommonTasks(Resources, False)
-            If Not result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return result
             End If
@@ -210,20 +210,20 @@ Partial Friend Class AU3x8203
             My.Component.ApplicationManager.Activate()
 
             result = My.Component.PreTest.GetDocument(Resources, document, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If Not result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return result
             End If
 
 
             result = My.Component.PreTest.IsDocumentActive(Resources, document)
-            If Not result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return result
             End If
 
             result = My.Component.PreTest.ViewIncorrect(Resources)
-            If Not result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return result
             End If
@@ -231,20 +231,20 @@ Partial Friend Class AU3x8203
             ' Both bookmarks must exist before the paragraph checks run.
             ' IsNumberparagraphOKInS01 therefore only runs once s01 is confirmed present.
             result = My.Component.PreTest.BookmarkExists(Resources, document, {"e01", "s01"})
-            If Not result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return result
             End If
 
             result = My.Component.PreTest.IsNumberparagraphOK(Resources, document, documentManager)
-            If Not result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return result
             End If
 
             ' Runs last, after the generic paragraph-count check has passed.
             result = IsNumberparagraphOKInS01(document)
-            If Not result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return result
             End If
@@ -275,14 +275,14 @@ Partial Friend Class AU3x8203
             Dim result As AssignedUnit.ReadyState
 
             result = My.Component.TestComplete.CommonTasks(Resources, False)
-            If Not result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Forced path: files in the working folders are still closed. A failed close
                 ' result takes precedence over the forced result. The settings restore steps
                 ' below are not run on this path.
-                If result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Forced Then
+                If result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim closeResult As AssignedUnit.ReadyState
                     closeResult = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
-                    If Not closeResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                    If Not closeResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                         Return closeResult
                     End If
@@ -299,7 +299,7 @@ Partial Friend Class AU3x8203
             My.Component.TestComplete.CloseWorkingFile(Resources, 1)
 
             result = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If Not result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return result
             End If
@@ -311,13 +311,13 @@ Partial Friend Class AU3x8203
             ' The same close call used on the forced path. Here it runs only after both
             ' restores, so no working file is left open in either case.
             result = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
-            If Not result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return result
             End If
 
             result = My.Component.TestComplete.FinalTasks(Resources)
-            If Not result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return result
             End If

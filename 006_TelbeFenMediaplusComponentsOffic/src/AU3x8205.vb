@@ -57,7 +57,7 @@ Friend Class AU3x8205
             oReadyState = My.Component.PreInit.IsValidApplication(Resources)
             ' An early return here skips emptying the folder and saving user parameters, which
             ' leaves userParameters as Nothing for the later phases.
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.True Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' FinTrace is called before every return and rethrow, so each DebutTrace stays
                 ' paired.
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
@@ -192,7 +192,7 @@ Friend Class AU3x8205
             oParamReadyState = My.Component.PreTest.CommonTasks(Resources, False)
             ' Checks stop at the first non-True state and return it, so later checks do not run
             ' once an earlier one fails.
-            If oParamReadyState.ReadyState <> ReadyState.EnuReadyState.True Then
+            If oParamReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oParamReadyState
             End If
@@ -202,19 +202,19 @@ Friend Class AU3x8205
             ' The working file path must use the same resource name as the copy and open in Init.
             ' Otherwise this looks for a file that was never created.
             oParamReadyState = My.Component.PreTest.GetDocument(Resources, document, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If oParamReadyState.ReadyState <> ReadyState.EnuReadyState.True Then
+            If oParamReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oParamReadyState
             End If
 
             oParamReadyState = My.Component.PreTest.IsDocumentActive(Resources, document)
-            If oParamReadyState.ReadyState <> ReadyState.EnuReadyState.True Then
+            If oParamReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oParamReadyState
             End If
 
             oParamReadyState = My.Component.PreTest.ViewIncorrect(Resources)
-            If oParamReadyState.ReadyState <> ReadyState.EnuReadyState.True Then
+            If oParamReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oParamReadyState
             End If
@@ -222,19 +222,19 @@ Friend Class AU3x8205
             ' Deleting any one of these bookmarks fails the check, so the learner's edits must
             ' leave all three in place.
             oParamReadyState = My.Component.PreTest.BookmarkExists(Resources, document, New String() {"e01", "s01", "t01"})
-            If oParamReadyState.ReadyState <> ReadyState.EnuReadyState.True Then
+            If oParamReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oParamReadyState
             End If
 
             oParamReadyState = My.Component.PreTest.IsNumberparagraphOK(Resources, document, documentManager)
-            If oParamReadyState.ReadyState <> ReadyState.EnuReadyState.True Then
+            If oParamReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oParamReadyState
             End If
 
             oParamReadyState = My.Component.PreTest.isCorrectTheme(Resources, initThemeProperties, document.DocumentTheme)
-            If oParamReadyState.ReadyState <> ReadyState.EnuReadyState.True Then
+            If oParamReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oParamReadyState
             End If
@@ -264,13 +264,13 @@ Friend Class AU3x8205
             Dim oParamReadyState As ReadyState
 
             oParamReadyState = My.Component.TestComplete.CommonTasks(Resources, False)
-            If oParamReadyState.ReadyState <> ReadyState.EnuReadyState.True Then
+            If oParamReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' Only the False state triggers closing the working files before returning; other
                 ' non-True states return without it. If closing itself fails, its state is
                 ' returned and the CommonTasks state is dropped.
-                If oParamReadyState.ReadyState = ReadyState.EnuReadyState.False Then
+                If oParamReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
                     Dim oCloseReadyState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
-                    If oCloseReadyState.ReadyState <> ReadyState.EnuReadyState.True Then
+                    If oCloseReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return oCloseReadyState
                     End If
@@ -286,7 +286,7 @@ Friend Class AU3x8205
             My.Component.TestComplete.CloseWorkingFile(Resources, 1)
 
             oParamReadyState = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If oParamReadyState.ReadyState <> ReadyState.EnuReadyState.True Then
+            If oParamReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return oParamReadyState
             End If
@@ -297,13 +297,13 @@ Friend Class AU3x8205
 
             ' This sweeps both the working folder and the folder emptied in PreInit.
             oParamReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
-            If oParamReadyState.ReadyState <> ReadyState.EnuReadyState.True Then
+            If oParamReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return oParamReadyState
             End If
 
             oParamReadyState = My.Component.TestComplete.FinalTasks(Resources)
-            If oParamReadyState.ReadyState <> ReadyState.EnuReadyState.True Then
+            If oParamReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return oParamReadyState
             End If

@@ -2,7 +2,7 @@ Imports TelbeFen.Common
 Imports TelbeFen.Mediaplus.Client.Plugin.Base
 Imports Microsoft.Office.Interop.Word
 Imports TelbeFen.Mediaplus.Client.Plugin.Interfaces
-Imports TelbeFen.Mediaplus.Components.Office.V2016.Word.My.Component
+Imports TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.My.Component
 Imports TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.Tools
 Imports BaseComponent = TelbeFen.Mediaplus.Client.Plugin.Base.Component
 
@@ -211,7 +211,7 @@ Friend Class AU3x8206
             Dim lerReturnValue As AssignedUnit.ReadyState
 
             lerReturnValue = My.Component.TestComplete.CommonTasks(Resources, False)
-            If lerReturnValue.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Nok Then
+            If lerReturnValue.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                 ' When the common checks fail, files in the working folders are closed before
                 ' returning. If that closing itself fails, its result is returned in place of the
                 ' failed check's result.
@@ -235,7 +235,7 @@ Friend Class AU3x8206
             My.Component.TestComplete.RestoreParamDocument(userParameters)
 
             'Close the current document
-            My.Component.TestComplete.CloseWorkingFile(Resources, Enumerations.SaveOption.No)
+            My.Component.TestComplete.CloseWorkingFile(Resources, 1)
 
             ' Document parameters are restored and the working file is closed without saving
             ' before any other files are closed.

@@ -55,7 +55,7 @@ Friend Class AU3x8208
             Dim readyState = My.Component.PreInit.IsValidApplication(Me.Resources)
             ' If the application check fails, the method returns before the folder is emptied
             ' and before user settings are saved, so userParameters stays Nothing.
-            If Not readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If Not readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' FinTrace is called on every way out of the method so that each DebutTrace
                 ' has a matching end.
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
@@ -130,7 +130,7 @@ Friend Class AU3x8208
             ' The checks run in a fixed order. The first result that is not OK is returned,
             ' and every later check is skipped.
             Dim readyState = My.Component.PreTest.CommonTasks(Me.Resources, False)
-            If Not readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If Not readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return readyState
             End If
@@ -139,19 +139,19 @@ Friend Class AU3x8208
 
             'Récupérer le document
             readyState = My.Component.PreTest.GetDocument(Resources, document, Paths.WorkingFile(Resources, CType(Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1")), Paths)
-            If Not readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If Not readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return readyState
             End If
 
             readyState = My.Component.PreTest.IsDocumentActive(Me.Resources, document)
-            If Not readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If Not readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return readyState
             End If
 
             readyState = My.Component.PreTest.ViewIncorrect(Me.Resources)
-            If Not readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If Not readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return readyState
             End If
@@ -159,13 +159,13 @@ Friend Class AU3x8208
             ' These bookmark names must exist in the source document copied in Init. Otherwise
             ' this check never passes.
             readyState = My.Component.PreTest.BookmarkExists(Resources, document, {"e01", "s01", "s02", "t01"})
-            If Not readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If Not readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return readyState
             End If
 
             readyState = My.Component.PreTest.IsNumberparagraphOK(Me.Resources, document, Me.documentManager)
-            If Not readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If Not readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return readyState
             End If
@@ -188,12 +188,12 @@ Friend Class AU3x8208
         TraceHelp.DebutTrace(Me.GetType().ToString, "TestComplete")
         Try
             Dim readyState = My.Component.TestComplete.CommonTasks(Me.Resources, False)
-            If Not readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If Not readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only a KO result closes the files in the working folders before returning.
                 ' Any other non-OK state returns at once and leaves the files open.
-                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.KO Then
+                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths(Me.Resources, False), Me.Resources)
-                    If Not closeState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.OK Then
+                    If Not closeState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                         Return closeState
                     End If
@@ -207,7 +207,7 @@ Friend Class AU3x8208
             My.Component.TestComplete.RestoreParamDocument(Me.userParameters)
             My.Component.TestComplete.CloseWorkingFile(Me.Resources, 1)
             readyState = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If Not readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If Not readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return readyState
             End If
@@ -215,13 +215,13 @@ Friend Class AU3x8208
             My.Component.TestComplete.RestoreUserParameters(Me.userParameters)
 
             readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths(Me.Resources, False), Me.Resources)
-            If Not readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If Not readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return readyState
             End If
 
             readyState = My.Component.TestComplete.FinalTasks(Resources)
-            If Not readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If Not readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return readyState
             End If

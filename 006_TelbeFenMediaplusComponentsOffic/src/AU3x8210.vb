@@ -2,7 +2,7 @@ Imports TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.Tools
 Imports TelbeFen.Common
 
 Partial Class AU3x8210
-    Inherits Component.AssignedUnitModel
+    Inherits AssignedUnitModel
 
     ''' <summary>
     ''' This is set in PreInit by SaveUserParameters and read by Init and TestComplete. It stays
@@ -34,28 +34,26 @@ Partial Class AU3x8210
         TraceHelp.DebutTrace(Me.GetType().ToString, "PreInit")
 
         Try
-            With My.Component.PreInit
                 'Vérification de la version de l'application
-                Dim oReturnValue = .IsValidApplication(Resources)
+                Dim oReturnValue = My.Component.PreInit.IsValidApplication(Resources)
                 ' The version check comes before the working folder is emptied, so an invalid
                 ' application leaves the folder and the user settings untouched.
-                If oReturnValue.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Proceed Then
+                If oReturnValue.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
                     Return oReturnValue
                 End If
 
                 'Suppression du dossier de travail
-                Base.Component.FileSystem.EmptyTheFolder(Paths(Resources, False))
+                Client.Plugin.Base.Component.FileSystem.EmptyTheFolder(Paths(Resources, False))
 
                 'Tâches spécifiques pour l'UA à réaliser avant le lancement de l'application (chemins, classes utilitaires ...)
                 'Pas de tâche spécifique existante
 
                 'Tâches communes à plusieurs UA
-                .CommonTasks(Resources.ApplicationProcessName, Resources, Nothing)
+                My.Component.PreInit.CommonTasks(Resources.ApplicationProcessName, Resources, Nothing)
 
                 'Répertorie les paramètres utilisateurs nécessaires au bon déroulement du processus et les initialise
-                userParameters = .SaveUserParameters(Resources)
-            End With
+                userParameters = My.Component.PreInit.SaveUserParameters(Resources)
 
         Catch ex As Common.Exceptions.WindowsApplicationException
             ' A WindowsApplicationException is rethrown unchanged so that its own ErrorNumber
@@ -81,21 +79,21 @@ Partial Class AU3x8210
 
     Public Overrides Function Init() As Client.Plugin.Base.AssignedUnit.ReadyState
         TraceHelp.DebutTrace(Me.GetType().ToString, "Init")
-        Dim oFileInfos As Base.Component.FileInfos
+        Dim oFileInfos As Client.Plugin.Base.Component.FileInfos
         Try
 
             'Copie de Fichiers 
-            Dim oFolderInfos = New Base.Component.FolderInfos
+            Dim oFolderInfos = New Client.Plugin.Base.Component.FolderInfos
             oFolderInfos.SourceFolder = Paths.SourceFilePath
             oFolderInfos.DestinationFolder = Paths.WorkingFolder(Resources)
 
             ' The source and destination names come from separate resource keys, so the
             ' working copy may be named differently from the source.
-            oFileInfos = New Base.Component.FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
+            oFileInfos = New Client.Plugin.Base.Component.FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
             oFolderInfos.FileInfosList.Add(oFileInfos)
 
 
-            Base.Component.FileSystem.FileCopy(oFolderInfos)
+            Client.Plugin.Base.Component.FileSystem.FileCopy(oFolderInfos)
 
             ' The copy in the working folder is opened, not the source, so the exercise edits
             ' the copy.
@@ -134,13 +132,12 @@ Partial Class AU3x8210
         TraceHelp.DebutTrace(Me.GetType().ToString, "PreTest")
 
         Try
-            With My.Component.PreTest
                 'Tâches communes à plusieurs UA (boîte de paramètres utilisateur ...)
-                Dim oReturnValue = .CommonTasks(Resources, False)
+                Dim oReturnValue = My.Component.PreTest.CommonTasks(Resources, False)
                 ' Each check returns on the first non-Proceed state. The order of the checks
                 ' therefore decides which problem is reported first. FinTrace is called before
                 ' every return so that each DebutTrace stays paired.
-                If oReturnValue.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Proceed Then
+                If oReturnValue.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                     Return oReturnValue
                 End If
@@ -150,28 +147,28 @@ Partial Class AU3x8210
 
                 ' The path is rebuilt from the same File_DestinationName_1 key that Init used
                 ' to open the copy, so the two must stay in step.
-                oReturnValue = .GetDocument(Resources, document, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-                If oReturnValue.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Proceed Then
+                oReturnValue = My.Component.PreTest.GetDocument(Resources, document, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
+                If oReturnValue.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                     Return oReturnValue
                 End If
 
-                oReturnValue = .IsDocumentActive(Resources, document)
-                If oReturnValue.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Proceed Then
+                oReturnValue = My.Component.PreTest.IsDocumentActive(Resources, document)
+                If oReturnValue.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                     Return oReturnValue
                 End If
 
-                oReturnValue = .ViewIncorrect(Resources)
-                If oReturnValue.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Proceed Then
+                oReturnValue = My.Component.PreTest.ViewIncorrect(Resources)
+                If oReturnValue.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                     Return oReturnValue
                 End If
 
                 ' These bookmark names are literals, so renaming a bookmark in the exercise
                 ' file means changing this list as well.
-                oReturnValue = .BookmarkExists(Resources, document, New String() {"e01", "s01", "s02", "t01"})
-                If oReturnValue.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Proceed Then
+                oReturnValue = My.Component.PreTest.BookmarkExists(Resources, document, New String() {"e01", "s01", "s02", "t01"})
+                If oReturnValue.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                     Return oReturnValue
                 End If
@@ -180,12 +177,11 @@ Partial Class AU3x8210
                 ' The numbering check runs only once the bookmark check has passed. It gets
                 ' the documentManager instance created with this object.
                 oReturnValue = My.Component.PreTest.IsNumberparagraphOK(Resources, document, documentManager)
-                If oReturnValue.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Proceed Then
+                If oReturnValue.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                     Return oReturnValue
                 End If
 
-            End With
 
         Catch ex As Common.Exceptions.WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
@@ -208,14 +204,14 @@ Partial Class AU3x8210
 
             'Tâches communes à plusieurs UA (auto vérification, message de confirmation ...)
             Dim oReturnValue = My.Component.TestComplete.CommonTasks(Resources, False)
-            If oReturnValue.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Proceed Then
-                If oReturnValue.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.SkipTestComplete Then
+            If oReturnValue.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If oReturnValue.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     ' On SkipTestComplete, the working and image folders are still closed
                     ' before returning. If closing fails, its state is returned in place of
                     ' the skip state. Any other non-Proceed state returns without closing
                     ' anything.
                     Dim oCloseReturnValue = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
-                    If oCloseReturnValue.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Proceed Then
+                    If oCloseReturnValue.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                         Return oCloseReturnValue
                     End If
@@ -233,7 +229,7 @@ Partial Class AU3x8210
             ' is closed. A non-Proceed result returns early, before the user parameters are
             ' restored and the folders are closed.
             oReturnValue = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If oReturnValue.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Proceed Then
+            If oReturnValue.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return oReturnValue
             End If
@@ -243,14 +239,14 @@ Partial Class AU3x8210
 
             'Ferme tous les fichiers de données de la création dans le dossier de travail et également d'éventuels fichers résiduels avec l'extention .jalralor issus du dossier 00-image.
             oReturnValue = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
-            If oReturnValue.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Proceed Then
+            If oReturnValue.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return oReturnValue
             End If
 
             'Tâches spécifiques pour l'UA si besoin
             oReturnValue = My.Component.TestComplete.FinalTasks(Resources)
-            If oReturnValue.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Proceed Then
+            If oReturnValue.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return oReturnValue
             End If

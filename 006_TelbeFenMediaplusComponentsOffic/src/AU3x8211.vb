@@ -61,7 +61,7 @@ Friend Class AU3x8211
             Dim InitResult As AssignedUnit.ReadyState = My.Component.PreInit.IsValidApplication(Resources)
             ' Any non-Ready state returns before the folder is emptied and before
             ' SaveUserParameters, so userParameters stays Nothing for the later phases.
-            If InitResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If InitResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return InitResult
             End If
@@ -171,7 +171,7 @@ Friend Class AU3x8211
             Dim ReadyState As AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks(Resources, False)
             ' Each check returns the first non-Ready state and skips the rest. The document is
             ' retrieved before its active state, view, bookmarks and paragraph count are checked.
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyState
             End If
@@ -180,20 +180,20 @@ Friend Class AU3x8211
             My.Component.ApplicationManager.Activate()
             'Ouvre le fichier s'il est déjà ouvert
             ReadyState = My.Component.PreTest.GetDocument(Resources, document, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyState
             End If
 
             ' Vérifie que le document est actif
             ReadyState = My.Component.PreTest.IsDocumentActive(Resources, document)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyState
             End If
 
             ReadyState = My.Component.PreTest.ViewIncorrect(Resources)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyState
             End If
@@ -201,13 +201,13 @@ Friend Class AU3x8211
             ' Contrôle de la présence des signets
             Dim aBookmarks() As String = New String() {"e01", "s01"}
             ReadyState = My.Component.PreTest.BookmarkExists(Resources, document, aBookmarks)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyState
             End If
 
             ReadyState = My.Component.PreTest.IsNumberparagraphOK(Resources, document, documentManager)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyState
             End If
@@ -233,13 +233,13 @@ Friend Class AU3x8211
             '---* COMMON TASKS *---
             '------------------------
             Dim ReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Resources, False)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only NotReady closes the working-folder files first; any other non-Ready state
                 ' is returned with the files left as they are.
-                If ReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.NotReady Then
+                If ReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     'Ferme tous les fichiers du dossier de travail (sans message et sans sauvegarde)
                     Dim CloseReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
-                    If CloseReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                    If CloseReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return CloseReadyState
                     End If
@@ -253,7 +253,7 @@ Friend Class AU3x8211
             ' Sauvegarde et ferme le document en cours
             My.Component.TestComplete.CloseWorkingFile(Resources, 1)
             ReadyState = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return ReadyState
             End If
@@ -261,7 +261,7 @@ Friend Class AU3x8211
             My.Component.TestComplete.RestoreUserParameters(userParameters)
             ' Ferme tous les fichiers du dossier de travail (sans message et sans sauvegarde)
             ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return ReadyState
             End If

@@ -81,7 +81,7 @@ Friend Class AU3x8212
 
     Public Overrides Function PreInit() As eBase.AssignedUnit.ReadyState
         Const cMethodName As String = "PreInit"
-        DebutTrace(Me.GetType.ToString, cMethodName)
+        TraceHelp.DebutTrace(Me.GetType.ToString, cMethodName)
 
         ' The working folder is emptied before anything else, so the copy in Init starts from
         ' an empty folder. userParameters is filled here and read again by Init and
@@ -90,8 +90,8 @@ Friend Class AU3x8212
             'Test de la pré-Requis
             Dim PreInitReady As eBase.AssignedUnit.ReadyState = My.Component.PreInit.IsValidApplication(Resources)
             ' A state other than Ready is handed back as is, and none of the steps below run.
-            If PreInitReady.ReadyState <> eBase.AssignedUnit.ReadyState.EnuReadyState.Ready Then
-                FinTrace(Me.GetType.ToString, cMethodName)
+            If PreInitReady.ReadyState <> eBase.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, cMethodName)
                 Return PreInitReady
             End If
 
@@ -107,7 +107,7 @@ Friend Class AU3x8212
         Catch ex As eCommon.Exceptions.WindowsApplicationException
             ' An exception that is already a WindowsApplicationException is rethrown
             ' unchanged, so it keeps its own error number.
-            FinTrace(Me.GetType.ToString, cMethodName)
+            TraceHelp.FinTrace(Me.GetType.ToString, cMethodName)
             Throw
         Catch ex As Exception
             ' Any other exception is wrapped with this phase's error number and traced before
@@ -116,10 +116,10 @@ Friend Class AU3x8212
             e = New eCommon.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
             e.ErrorNumber = enuExceptionNumber.AU3x8212_PreInit_Error
             System.Diagnostics.Trace.TraceError("Error : " & e.ToString)
-            FinTrace(Me.GetType.ToString, cMethodName)
+            TraceHelp.FinTrace(Me.GetType.ToString, cMethodName)
             Throw e
         End Try
-        FinTrace(Me.GetType.ToString, cMethodName)
+        TraceHelp.FinTrace(Me.GetType.ToString, cMethodName)
         ' The base state is returned only when every step above completed.
         Return MyBase.PreInit
     End Function
@@ -130,7 +130,7 @@ Friend Class AU3x8212
     ''' </summary>
     Public Overrides Function Init() As eBase.AssignedUnit.ReadyState
         Const cMethodName As String = "Init"
-        DebutTrace(Me.GetType.ToString, cMethodName)
+        TraceHelp.DebutTrace(Me.GetType.ToString, cMethodName)
         Dim fileInfos As eBase.Component.FileInfos
         Try
             'COPIE DES FICHIERS
@@ -165,21 +165,21 @@ Friend Class AU3x8212
             'INIT : Taches communes
             eInit.FinalTasks(Resources, Paths)
         Catch ex As eCommon.Exceptions.WindowsApplicationException
-            FinTrace(Me.GetType.ToString, cMethodName)
+            TraceHelp.FinTrace(Me.GetType.ToString, cMethodName)
             Throw
         Catch ex As Exception
             Dim e As eCommon.Exceptions.WindowsApplicationException
             e = New eCommon.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
             e.ErrorNumber = enuExceptionNumber.AU3x8212_Init_Error
             System.Diagnostics.Trace.TraceError("Error : " & e.ToString)
-            FinTrace(Me.GetType.ToString, cMethodName)
+            TraceHelp.FinTrace(Me.GetType.ToString, cMethodName)
             Throw e
         Finally
             ' Only the local reference is cleared; the copied file stays in the working
             ' folder.
             fileInfos = Nothing
         End Try
-        FinTrace(Me.GetType.ToString, cMethodName)
+        TraceHelp.FinTrace(Me.GetType.ToString, cMethodName)
         Return MyBase.Init
     End Function
 
@@ -192,7 +192,7 @@ Friend Class AU3x8212
     ''' </remarks>
     Public Overrides Function PreTest() As eBase.AssignedUnit.ReadyState
         Const cMethodName As String = "PreTest"
-        DebutTrace(Me.GetType.ToString, cMethodName)
+        TraceHelp.DebutTrace(Me.GetType.ToString, cMethodName)
 
         ' The checks run in a fixed order and stop at the first state that is not Ready,
         ' returning that state. The bookmark and bullet checks depend on the document fetched
@@ -200,8 +200,8 @@ Friend Class AU3x8212
         Try
             'Test de la pré-Requis
             Dim PreTestReady As eBase.AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks(Resources, False)
-            If PreTestReady.ReadyState <> eBase.AssignedUnit.ReadyState.EnuReadyState.Ready Then
-                FinTrace(Me.GetType.ToString, cMethodName)
+            If PreTestReady.ReadyState <> eBase.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, cMethodName)
                 Return PreTestReady
             End If
 
@@ -212,22 +212,22 @@ Friend Class AU3x8212
             PreTestReady = My.Component.PreTest.GetDocument(Resources, document, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
             ' Without the working document the later checks have nothing to inspect, so this
             ' returns early.
-            If PreTestReady.ReadyState <> eBase.AssignedUnit.ReadyState.EnuReadyState.Ready Then
-                FinTrace(Me.GetType.ToString, cMethodName)
+            If PreTestReady.ReadyState <> eBase.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, cMethodName)
                 Return PreTestReady
             End If
 
             'Vérifier que le document créé lors du traitement est bien le document actif
             PreTestReady = My.Component.PreTest.IsDocumentActive(Resources, document)
-            If PreTestReady.ReadyState <> eBase.AssignedUnit.ReadyState.EnuReadyState.Ready Then
-                FinTrace(Me.GetType.ToString, cMethodName)
+            If PreTestReady.ReadyState <> eBase.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, cMethodName)
                 Return PreTestReady
             End If
 
             'Verifier que l'affichage par defaut n'est pas modifié
             PreTestReady = My.Component.PreTest.ViewIncorrect(Resources)
-            If PreTestReady.ReadyState <> eBase.AssignedUnit.ReadyState.EnuReadyState.Ready Then
-                FinTrace(Me.GetType.ToString, cMethodName)
+            If PreTestReady.ReadyState <> eBase.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, cMethodName)
                 Return PreTestReady
             End If
 
@@ -237,31 +237,31 @@ Friend Class AU3x8212
             PreTestReady = My.Component.PreTest.BookmarkExists(Resources, document, New String() {"e01", "s01"})
             ' Every name in the array above is passed to BookmarkExists. Renaming the exercise
             ' bookmarks means changing this list.
-            If PreTestReady.ReadyState <> eBase.AssignedUnit.ReadyState.EnuReadyState.Ready Then
-                FinTrace(Me.GetType.ToString, cMethodName)
+            If PreTestReady.ReadyState <> eBase.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, cMethodName)
                 Return PreTestReady
             End If
 
             'Verifier que des paragraphes avec puce listes existent dans le document
             PreTestReady = My.Component.PreTest.IsNumberparagraphOK(Resources, document, documentManager)
             ' documentManager is created with the instance and reused on each PreTest call.
-            If PreTestReady.ReadyState <> eBase.AssignedUnit.ReadyState.EnuReadyState.Ready Then
-                FinTrace(Me.GetType.ToString, cMethodName)
+            If PreTestReady.ReadyState <> eBase.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, cMethodName)
                 Return PreTestReady
             End If
 
         Catch ex As eCommon.Exceptions.WindowsApplicationException
-            FinTrace(Me.GetType.ToString, cMethodName)
+            TraceHelp.FinTrace(Me.GetType.ToString, cMethodName)
             Throw
         Catch ex As Exception
             Dim e As eCommon.Exceptions.WindowsApplicationException
             e = New eCommon.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
             e.ErrorNumber = enuExceptionNumber.AU3x8212_PreTest_Error
             System.Diagnostics.Trace.TraceError("Error : " & e.ToString)
-            FinTrace(Me.GetType.ToString, cMethodName)
+            TraceHelp.FinTrace(Me.GetType.ToString, cMethodName)
             Throw e
         End Try
-        FinTrace(Me.GetType.ToString, cMethodName)
+        TraceHelp.FinTrace(Me.GetType.ToString, cMethodName)
         Return MyBase.PreTest
     End Function
 
@@ -273,24 +273,24 @@ Friend Class AU3x8212
     ''' </summary>
     Public Overrides Function TestComplete() As eBase.AssignedUnit.ReadyState
         Const cMethodName As String = "TestComplete"
-        DebutTrace(Me.GetType.ToString, cMethodName)
+        TraceHelp.DebutTrace(Me.GetType.ToString, cMethodName)
         Try
             'TESTCOMPLETE : initialisations communes
             Dim resultReady As eBase.AssignedUnit.ReadyState = eTestComplete.CommonTasks(Resources, False)
-            If resultReady.ReadyState <> eBase.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If resultReady.ReadyState <> eBase.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On RebootNeeded the files in the working and source folders are still closed
                 ' before returning. If that close itself is not Ready, its state is returned
                 ' instead of RebootNeeded.
-                If resultReady.ReadyState = eBase.AssignedUnit.ReadyState.EnuReadyState.RebootNeeded Then
+                If resultReady.ReadyState = eBase.AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim result As eBase.AssignedUnit.ReadyState = eTestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), _
-                                              Paths.SourceFilePath(Resources, False), Resources)
-                    If result.ReadyState <> eBase.AssignedUnit.ReadyState.EnuReadyState.Ready Then
-                        FinTrace(Me.GetType.ToString, cMethodName)
+                                              Paths.SourceFolder(Resources, False), Resources)
+                    If result.ReadyState <> eBase.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        TraceHelp.FinTrace(Me.GetType.ToString, cMethodName)
                         Return result
                     End If
                 End If
                 ' Any other not-Ready state returns with no cleanup at all.
-                FinTrace(Me.GetType.ToString, cMethodName)
+                TraceHelp.FinTrace(Me.GetType.ToString, cMethodName)
                 Return resultReady
             End If
 
@@ -305,8 +305,8 @@ Friend Class AU3x8212
             ' A not-Ready result here stops the teardown before user parameters, the galleries
             ' and the application are restored. The result of CloseWorkingFile above is not
             ' checked.
-            If resultReady.ReadyState <> eBase.AssignedUnit.ReadyState.EnuReadyState.Ready Then
-                FinTrace(Me.GetType.ToString, cMethodName)
+            If resultReady.ReadyState <> eBase.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, cMethodName)
                 Return resultReady
             End If
 
@@ -315,11 +315,11 @@ Friend Class AU3x8212
 
             'TESTCOMPLETE : Suppression de tous documents word dans le dossier Working
             resultReady = eTestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), _
-                                          Paths.SourceFilePath(Resources, False), Resources)
+                                          Paths.SourceFolder(Resources, False), Resources)
             ' This folder cleanup runs only after the user parameters saved in PreInit have
             ' been restored.
-            If resultReady.ReadyState <> eBase.AssignedUnit.ReadyState.EnuReadyState.Ready Then
-                FinTrace(Me.GetType.ToString, cMethodName)
+            If resultReady.ReadyState <> eBase.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, cMethodName)
                 Return resultReady
             End If
 
@@ -333,23 +333,23 @@ Friend Class AU3x8212
             resultReady = eTestComplete.FinalTasks(Resources)
             ' Final tasks run last, after the application has quit and the galleries are back
             ' in place.
-            If resultReady.ReadyState <> eBase.AssignedUnit.ReadyState.EnuReadyState.Ready Then
-                FinTrace(Me.GetType.ToString, cMethodName)
+            If resultReady.ReadyState <> eBase.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, cMethodName)
                 Return resultReady
             End If
 
         Catch ex As eCommon.Exceptions.WindowsApplicationException
-            FinTrace(Me.GetType.ToString, cMethodName)
+            TraceHelp.FinTrace(Me.GetType.ToString, cMethodName)
             Throw
         Catch ex As Exception
             Dim e As eCommon.Exceptions.WindowsApplicationException
             e = New eCommon.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
             e.ErrorNumber = enuExceptionNumber.AU3x8212_TestComplete_Error
             System.Diagnostics.Trace.TraceError("Error : " & e.ToString)
-            FinTrace(Me.GetType.ToString, cMethodName)
+            TraceHelp.FinTrace(Me.GetType.ToString, cMethodName)
             Throw e
         End Try
-        FinTrace(Me.GetType.ToString, cMethodName)
+        TraceHelp.FinTrace(Me.GetType.ToString, cMethodName)
         Return MyBase.TestComplete
     End Function
 #End Region
@@ -363,53 +363,53 @@ Friend Class AU3x8212
     ''' </summary>
     Private Function HasBravoManip(ByVal paragraph As Paragraph, ByVal bravoRange As Range, ByVal bravoListLevel As ListLevel) As Boolean
         Const methodName As String = "HasBravoManip"
-        DebutTrace(Me.GetType.ToString, methodName)
+        TraceHelp.DebutTrace(Me.GetType.ToString, methodName)
         Try
 
             If paragraph Is Nothing Then
-                FinTrace(Me.GetType.ToString, methodName, "False : Paragraphe inexistant")
+                TraceHelp.FinTrace(Me.GetType.ToString, methodName, "False : Paragraphe inexistant")
                 Return False
             End If
             Dim paraRange As Range = paragraph.Range
 
             'test sur numerotation automatique
             If paraRange.ListFormat.ListType <> bravoRange.ListFormat.ListType Then
-                FinTrace(Me.GetType.ToString, methodName, "False")
+                TraceHelp.FinTrace(Me.GetType.ToString, methodName, "False")
                 Return False
             End If
 
             'test sur templatelevel 1=template level  niveau 1
             If Not paraRange.ListFormat.ListTemplate.ListLevels(1).NumberFormat = bravoListLevel.NumberFormat Then
-                FinTrace(Me.GetType.ToString, methodName, "False")
+                TraceHelp.FinTrace(Me.GetType.ToString, methodName, "False")
                 Return False
             End If
 
             ' NumberPosition is in points, so an exact match is needed: 18 and 18.5 count as
             ' different.
             If Not paraRange.ListFormat.ListTemplate.ListLevels(1).NumberPosition = bravoListLevel.NumberPosition Then
-                FinTrace(Me.GetType.ToString, methodName, "False")
+                TraceHelp.FinTrace(Me.GetType.ToString, methodName, "False")
                 Return False
             End If
 
             ' When a range spans paragraphs with differing left indents, Word reports an
             ' undefined value rather than one of them, and the comparison fails.
             If Not paraRange.Paragraphs.LeftIndent = bravoRange.Paragraphs.LeftIndent Then
-                FinTrace(Me.GetType.ToString, methodName, "False")
+                TraceHelp.FinTrace(Me.GetType.ToString, methodName, "False")
                 Return False
             End If
 
-            FinTrace(Me.GetType.ToString, methodName, "True")
+            TraceHelp.FinTrace(Me.GetType.ToString, methodName, "True")
             Return True
 
         Catch ex As eCommon.Exceptions.WindowsApplicationException
-            FinTrace(Me.GetType.ToString, methodName)
+            TraceHelp.FinTrace(Me.GetType.ToString, methodName)
             Throw
         Catch ex As Exception
             Dim e As eCommon.Exceptions.WindowsApplicationException
             e = New eCommon.Exceptions.WindowsApplicationException("Une erreur est survenue dans la fonction " & methodName, ex)
             e.ErrorNumber = enuExceptionNumber.AU3x8212_HasBravoManip_Error
             System.Diagnostics.Trace.TraceError("Error : " & e.ToString)
-            FinTrace(Me.GetType.ToString, methodName)
+            TraceHelp.FinTrace(Me.GetType.ToString, methodName)
         End Try
     End Function
 End Class

@@ -76,7 +76,7 @@ Friend Class AU3x8213
         Try
             ' On vérifie si l'application hôte est valide
             Dim result = My.Component.PreInit.IsValidApplication(Resources)
-            If (result.ReadyState <> ReadyState.EnuReadyState.OK) Then
+            If (result.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 ' Every exit path calls FinTrace itself, including early returns and both
                 ' catch blocks. This keeps it paired with DebutTrace.
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
@@ -229,7 +229,7 @@ Friend Class AU3x8213
         Try
 
             Dim result = My.Component.PreTest.CommonTasks(Resources, False)
-            If result.ReadyState <> ReadyState.EnuReadyState.OK Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return result
             End If
@@ -239,20 +239,20 @@ Friend Class AU3x8213
             My.Component.ApplicationManager.Activate()
 
             result = My.Component.PreTest.GetDocument(Resources, document, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If (result.ReadyState <> ReadyState.EnuReadyState.OK) Then
+            If (result.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return result
             End If
 
             ' This runs after GetDocument, so it checks the document that call was given.
             result = My.Component.PreTest.IsDocumentActive(Resources, document)
-            If (result.ReadyState <> ReadyState.EnuReadyState.OK) Then
+            If (result.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return result
             End If
 
             result = My.Component.PreTest.ViewIncorrect(Resources)
-            If (result.ReadyState <> ReadyState.EnuReadyState.OK) Then
+            If (result.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return result
             End If
@@ -260,14 +260,14 @@ Friend Class AU3x8213
             ' Each name listed here must exist in the working document before grading. "t01"
             ' is also the bookmark InitComplete moves the selection to.
             result = My.Component.PreTest.BookmarkExists(Resources, document, New String() {"e01", "s01", "t01"})
-            If (result.ReadyState <> ReadyState.EnuReadyState.OK) Then
+            If (result.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return result
             End If
 
             ' Compares against the count stored in documentManager during InitComplete.
             result = My.Component.PreTest.IsNumberparagraphOK(Resources, document, documentManager)
-            If (result.ReadyState <> ReadyState.EnuReadyState.OK) Then
+            If (result.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return result
             End If
@@ -300,13 +300,13 @@ Friend Class AU3x8213
 
             Dim result = My.Component.TestComplete.CommonTasks(Resources, False)
 
-            If result.ReadyState <> ReadyState.EnuReadyState.OK Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' Only a KO result closes the files in the working folder and the 3x folder
                 ' before returning. Any other non-OK state returns without closing anything.
-                If result.ReadyState = ReadyState.EnuReadyState.KO Then
+                If result.ReadyState = ReadyState.EnuReadyState.Ko Then
                     ' If closing fails, its result replaces the original KO result.
                     Dim resultfichires = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
-                    If (resultfichires.ReadyState <> ReadyState.EnuReadyState.OK) Then
+                    If (resultfichires.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return resultfichires
                     End If
@@ -324,7 +324,7 @@ Friend Class AU3x8213
 
             ' Fermeture des autres fichiers
             result = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If result.ReadyState <> ReadyState.EnuReadyState.OK Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return result
             End If
@@ -335,7 +335,7 @@ Friend Class AU3x8213
             ' The same two folders as in the KO path are closed here, after the user settings
             ' are restored.
             result = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
-            If (result.ReadyState <> ReadyState.EnuReadyState.OK) Then
+            If (result.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return result
             End If
@@ -348,7 +348,7 @@ Friend Class AU3x8213
 
             ' Tâches finales effectuées dans les Testcomplete de toutes les UT de travail
             result = My.Component.TestComplete.FinalTasks(Resources)
-            If result.ReadyState <> ReadyState.EnuReadyState.OK Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return result
             End If

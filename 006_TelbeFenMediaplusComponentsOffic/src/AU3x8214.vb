@@ -27,7 +27,7 @@ Friend Class AU3x8214
     ''' <summary>
     ''' Stays Nothing until Init opens the working copy; InitComplete and PreTest use it.
     ''' </summary>
-    Private document As word.Document = Nothing
+    Private document As Microsoft.Office.Interop.Word.Document = Nothing
 #End Region
 
 #Region "region properties"
@@ -61,7 +61,7 @@ Friend Class AU3x8214
             ' If the application check fails, the method returns before any folder is emptied.
             state = My.Component.PreInit.IsValidApplication(Me.Resources)
 
-            If state.ReadyState <> wps.AssignedUnit.ReadyState.EnuReadyState.YesWeAreReady Then
+            If state.ReadyState <> wps.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace([GetType].ToString(), "PreInit")
                 Return state
             End If
@@ -163,7 +163,7 @@ Friend Class AU3x8214
             ' Application.Selection belongs to the active window, so this relies on the
             ' Activate call in Init. Any error raised here is wrapped with the InitComplete
             ' number.
-            ApplicationManager.Application.Selection.GoTo(word.WdGoToItem.wdGoToBookmark, , , "t01")
+            ApplicationManager.Application.Selection.GoTo(Microsoft.Office.Interop.Word.WdGoToItem.wdGoToBookmark, , , "t01")
             ' This is the baseline paragraph count, taken once the document is open and
             ' scrolled. PreTest compares the document against it through documentManager.
             Me.documentManager.ParagraphsCount = Me.document.Paragraphs.Count
@@ -194,7 +194,7 @@ Friend Class AU3x8214
             ' The checks run in this order and the first non-ready state is returned, so later
             ' checks are skipped.
             state = My.Component.PreTest.CommonTasks(Me.Resources, False)
-            If state.ReadyState <> wps.AssignedUnit.ReadyState.EnuReadyState.YesWeAreReady Then
+            If state.ReadyState <> wps.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace([GetType].ToString(), "PreTest")
                 Return state
             End If
@@ -202,19 +202,19 @@ Friend Class AU3x8214
             ApplicationManager.Activate()
 
             state = My.Component.PreTest.GetDocument(Me.Resources, Me.document, Me.Paths.WorkingFile(Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If state.ReadyState <> wps.AssignedUnit.ReadyState.EnuReadyState.YesWeAreReady Then
+            If state.ReadyState <> wps.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace([GetType].ToString(), "PreTest")
                 Return state
             End If
 
             state = My.Component.PreTest.IsDocumentActive(Resources, document)
-            If state.ReadyState <> wps.AssignedUnit.ReadyState.EnuReadyState.YesWeAreReady Then
+            If state.ReadyState <> wps.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace([GetType].ToString(), "PreTest")
                 Return state
             End If
 
             state = My.Component.PreTest.ViewIncorrect(Me.Resources)
-            If state.ReadyState <> wps.AssignedUnit.ReadyState.EnuReadyState.YesWeAreReady Then
+            If state.ReadyState <> wps.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace([GetType].ToString(), "PreTest")
                 Return state
             End If
@@ -222,13 +222,13 @@ Friend Class AU3x8214
             ' t01 is also the bookmark InitComplete jumps to, so removing it from this list
             ' lets a missing bookmark go unnoticed here.
             state = My.Component.PreTest.BookmarkExists(Me.Resources, document, New String() {"e01", "s01", "t01"})
-            If state.ReadyState <> wps.AssignedUnit.ReadyState.EnuReadyState.YesWeAreReady Then
+            If state.ReadyState <> wps.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace([GetType].ToString(), "PreTest")
                 Return state
             End If
 
             state = My.Component.PreTest.IsNumberparagraphOK(Me.Resources, document, documentManager)
-            If state.ReadyState <> wps.AssignedUnit.ReadyState.EnuReadyState.YesWeAreReady Then
+            If state.ReadyState <> wps.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace([GetType].ToString(), "PreTest")
                 Return state
             End If
@@ -257,16 +257,16 @@ Friend Class AU3x8214
             Dim state As wps.AssignedUnit.ReadyState
 
             state = My.Component.TestComplete.CommonTasks(Resources, False)
-            If state.ReadyState <> wps.AssignedUnit.ReadyState.EnuReadyState.YesWeAreReady Then
+            If state.ReadyState <> wps.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only NoWeAreNotReady triggers closing the files left in the working folders
                 ' before returning; any other non-ready state is returned as is, with the
                 ' files left open.
-                If state.ReadyState = wps.AssignedUnit.ReadyState.EnuReadyState.NoWeAreNotReady Then
+                If state.ReadyState = wps.AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim closeState As wps.AssignedUnit.ReadyState
                     ' If this cleanup fails, its state is returned in place of the original
                     ' one.
                     closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
-                    If closeState.ReadyState <> wps.AssignedUnit.ReadyState.EnuReadyState.YesWeAreReady Then
+                    If closeState.ReadyState <> wps.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace([GetType].ToString(), "TestComplete")
                         Return closeState
                     End If
@@ -282,7 +282,7 @@ Friend Class AU3x8214
             My.Component.TestComplete.CloseWorkingFile(Resources, 1)
 
             state = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If state.ReadyState <> wps.AssignedUnit.ReadyState.EnuReadyState.YesWeAreReady Then
+            If state.ReadyState <> wps.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace([GetType].ToString(), "TestComplete")
                 Return state
             End If
@@ -292,13 +292,13 @@ Friend Class AU3x8214
             ' This is the final sweep of the working folder and of the folder PreInit emptied,
             ' done after the user's settings are restored.
             state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
-            If state.ReadyState <> wps.AssignedUnit.ReadyState.EnuReadyState.YesWeAreReady Then
+            If state.ReadyState <> wps.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace([GetType].ToString(), "TestComplete")
                 Return state
             End If
 
             state = My.Component.TestComplete.FinalTasks(Resources)
-            If state.ReadyState <> wps.AssignedUnit.ReadyState.EnuReadyState.YesWeAreReady Then
+            If state.ReadyState <> wps.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace([GetType].ToString(), "TestComplete")
                 Return state
             End If

@@ -85,7 +85,7 @@ Friend Class AU3x8216 : Inherits TelbeFen.Mediaplus.Components.Office.V2016.Word
             ' The application is validated before the working folder is emptied, so a
             ' not-ready state returns with nothing on disk changed.
             objState = EDA.PreInit.IsValidApplication(Resources)
-            If objState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If objState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return objState
             End If
@@ -198,7 +198,7 @@ Friend Class AU3x8216 : Inherits TelbeFen.Mediaplus.Components.Office.V2016.Word
             ' The checks run in a fixed order. The first state that is not Ready is returned,
             ' and the later checks are skipped.
             state = EDA.PreTest.CommonTasks(Resources, False)
-            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
@@ -208,20 +208,20 @@ Friend Class AU3x8216 : Inherits TelbeFen.Mediaplus.Components.Office.V2016.Word
 
             state = EDA.PreTest.GetDocument(Resources, document, Paths.WorkingFile(Resources, _
                        Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
 
             state = EDA.PreTest.IsDocumentActive(Resources, document)
-            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
             state = EDA.PreTest.ViewIncorrect(Resources)
-            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
@@ -230,7 +230,7 @@ Friend Class AU3x8216 : Inherits TelbeFen.Mediaplus.Components.Office.V2016.Word
             ' All four bookmarks must be present in the exercise document before grading.
             ' These names must match the ones in the source file.
             state = EDA.PreTest.BookmarkExists(Resources, document, New String() {"e01", "s01", "s02", "t01"})
-            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
@@ -271,11 +271,11 @@ Friend Class AU3x8216 : Inherits TelbeFen.Mediaplus.Components.Office.V2016.Word
             Dim objState As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
             ' A state that is not Ready but also not Failed is returned without any cleanup.
             objState = EDA.TestComplete.CommonTasks(Resources, False)
-            If objState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
-                If objState.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Failed Then
+            If objState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If objState.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim objState2 As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = _
                            EDA.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
-                    If objState2.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                    If objState2.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return objState2
                     End If
@@ -290,7 +290,7 @@ Friend Class AU3x8216 : Inherits TelbeFen.Mediaplus.Components.Office.V2016.Word
             EDA.TestComplete.CloseWorkingFile(Resources, 1)
 
             objState = EDA.TestComplete.CloseOtherFiles(Resources)
-            If objState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If objState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return objState
             End If
@@ -300,13 +300,13 @@ Friend Class AU3x8216 : Inherits TelbeFen.Mediaplus.Components.Office.V2016.Word
             EDA.TestComplete.RestoreUserParameters(userParameters)
             ' Same folder pair as the cleanup on the Failed path above.
             objState = EDA.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
-            If objState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If objState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return objState
             End If
 
             objState = EDA.TestComplete.FinalTasks(Resources)
-            If objState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If objState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return objState
             End If

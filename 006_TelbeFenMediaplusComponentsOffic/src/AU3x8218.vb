@@ -3,7 +3,7 @@ Imports TelbeFen.Common.Exceptions
 Imports TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.Tools
 
 Friend Class AU3x8218
-    Inherits TelbeFen.Mediaplus.Components.Office.V2016.Word.Component.AssignedUnitModel
+    Inherits AssignedUnitModel
 
 #Region " Déclarations  "
     'Déclaration des variables:
@@ -59,7 +59,7 @@ Friend Class AU3x8218
                 Return currentReadyState
             End If
             ' purge le dossier d'exportation:
-            TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileSystem.EmptyTheFolder(Paths.ExportFolder(Resources, False))
+            TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileSystem.EmptyTheFolder(Paths.SourceFolder(Resources, False))
 
             ' Exécute les tâches communes :
             My.Component.PreInit.CommonTasks(Resources.ApplicationProcessName, Resources, Nothing)
@@ -235,7 +235,7 @@ Friend Class AU3x8218
                 ' Only state 0 closes the files left in the working and export folders before
                 ' returning. Any other state that is not 1 returns without closing them.
                 If currentReadyState.ReadyState = 0 Then 'Echec lors du poste test.
-                    currentReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Me.Resources), Paths.ExportFolder(Me.Resources, False), Me.Resources)
+                    currentReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Me.Resources), Paths.SourceFolder(Me.Resources, False), Me.Resources)
                     If Not currentReadyState.ReadyState = 1 Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return currentReadyState
@@ -264,7 +264,7 @@ Friend Class AU3x8218
 
             ' The working and export folders are cleared only after the user parameters have
             ' been restored.
-            currentReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Me.Resources), Paths.ExportFolder(Me.Resources, False), Me.Resources)
+            currentReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Me.Resources), Paths.SourceFolder(Me.Resources, False), Me.Resources)
             If Not currentReadyState.ReadyState = 1 Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return currentReadyState

@@ -104,7 +104,7 @@ Partial Friend Class AU3x8219
             Dim preinit_AppVersion As AssignedUnit.ReadyState = My.Component.PreInit.IsValidApplication(Resources)
             ' The version check runs first. A non-OK state is returned before the solution folder
             ' is emptied or user settings are saved.
-            If preinit_AppVersion.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOK Then
+            If preinit_AppVersion.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return preinit_AppVersion
             End If
@@ -112,7 +112,7 @@ Partial Friend Class AU3x8219
             '--------------------------------------------------------------------------------
             '   Supprimer  les fichiers qui sont stockés dans c:\temp\jalralor
             '--------------------------------------------------------------------------------
-            FileSystem.EmptyTheFolder(Paths.SolutionPath(Resources, False))
+            FileSystem.EmptyTheFolder(Paths.SourceFolder(Resources, False))
 
             '--------------------------------------------------------------------------------
             '   Lancer la procédure PreInit Spécifique
@@ -281,7 +281,7 @@ Partial Friend Class AU3x8219
             ' Each check returns its non-OK state at once, so later checks run only after earlier
             ' ones pass. The order is common tasks, document lookup, active document, view, then
             ' bookmark e01.
-            If pretest_Common.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOK Then
+            If pretest_Common.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return pretest_Common
             End If
@@ -294,13 +294,13 @@ Partial Friend Class AU3x8219
 
             ' Rechercher l'objet document :
             pretest_Common = My.Component.PreTest.GetDocument(Resources, document, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If pretest_Common.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOK Then
+            If pretest_Common.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return pretest_Common
             End If
             ' Vérifie si le document est active
             pretest_Common = My.Component.PreTest.IsDocumentActive(Resources, document)
-            If pretest_Common.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOK Then
+            If pretest_Common.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return pretest_Common
 
@@ -310,7 +310,7 @@ Partial Friend Class AU3x8219
             '   Vérifie que l'affichage est en normal
             '--------------------------------------------------------------------------------------------------------------------------
             pretest_Common = My.Component.PreTest.ViewIncorrect(Resources)
-            If pretest_Common.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOK Then
+            If pretest_Common.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return pretest_Common
             End If
@@ -320,7 +320,7 @@ Partial Friend Class AU3x8219
             '--------------------------------------------------------------------------------------------------------------------------
             pretest_Common = My.Component.PreTest.BookmarkExists(Resources, document, New String() {"e01"})
             ' The working copy must still contain bookmark e01, or Test is not reached.
-            If pretest_Common.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOK Then
+            If pretest_Common.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return pretest_Common
             End If
@@ -391,7 +391,7 @@ Partial Friend Class AU3x8219
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
                 ' Every failure returns ReadyOK with score 0. A wrong answer is a completed test,
                 ' not an error.
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyOK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             ' Vérifie que de l'option page pairs/impairs est cochée
             If document.PageSetup.OddAndEvenPagesHeaderFooter = True Then
@@ -400,7 +400,7 @@ Partial Friend Class AU3x8219
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_E")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_E")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyOK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             '-------------------------------------------------------------------------------------------------------------------
@@ -414,7 +414,7 @@ Partial Friend Class AU3x8219
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyOK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             '---------------------------------------------------------------------------------------------------------------
@@ -446,7 +446,7 @@ Partial Friend Class AU3x8219
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyOK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' objectRange is only ever assigned through the TextObjet call. While it stays
@@ -457,7 +457,7 @@ Partial Friend Class AU3x8219
                     result.Score = 0
                     result.Message = Resources.GetStringValue("Html_Response_C")
                     TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyOK)
+                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
             End If
             ' Vérifie que le text est bien 'TitleInsert' (texte typé)
@@ -470,7 +470,7 @@ Partial Friend Class AU3x8219
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyOK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             '---------------------------------------------------------------------------------------------------------------
             ' Vérifie l'alignement à gauche du contenu de l'entête (uniquement sur le premier paragraphe)
@@ -489,7 +489,7 @@ Partial Friend Class AU3x8219
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyOK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             '------------------------------------------------------------------------------
@@ -527,7 +527,7 @@ Partial Friend Class AU3x8219
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyOK)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 #End Region
 
@@ -540,12 +540,12 @@ Partial Friend Class AU3x8219
             '   Réaliser les tâches communes sur le testcomplete
             '------------------------------------------------------------------------------------------------
             Dim testcomplete_Common As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Resources, False)
-            If testcomplete_Common.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOK Then
+            If testcomplete_Common.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' With a warning from the common tasks, files in the working and solution folders
                 ' are still closed. The warning state is returned unless that close fails.
-                If testcomplete_Common.ReadyState = AssignedUnit.ReadyState.EnuReadyState.ReadyOKWithWarning Then
-                    Dim actionReturn As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SolutionPath(Resources, False), Resources)
-                    If actionReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOK Then
+                If testcomplete_Common.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                    Dim actionReturn As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFolder(Resources, False), Resources)
+                    If actionReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return actionReturn
                     End If
@@ -572,7 +572,7 @@ Partial Friend Class AU3x8219
             testcomplete_Common = My.Component.TestComplete.CloseOtherFiles(Resources)
             ' A failure here returns before RestoreUserParameters, so user settings are not
             ' restored on this path.
-            If testcomplete_Common.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOK Then
+            If testcomplete_Common.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return testcomplete_Common
             End If
@@ -583,8 +583,8 @@ Partial Friend Class AU3x8219
             My.Component.TestComplete.RestoreUserParameters(savedUserParameters)
 
             ' User settings are restored before the folders are closed, and FinalTasks runs last.
-            testcomplete_Common = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SolutionPath(Resources, False), Resources)
-            If testcomplete_Common.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOK Then
+            testcomplete_Common = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFolder(Resources, False), Resources)
+            If testcomplete_Common.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return testcomplete_Common
             End If
@@ -593,7 +593,7 @@ Partial Friend Class AU3x8219
             '   Affichage de la barre d'outils de Word :
             '--------------------------------------------------------------------------------------------------------------------
             testcomplete_Common = My.Component.TestComplete.FinalTasks(Resources)
-            If testcomplete_Common.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOK Then
+            If testcomplete_Common.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return testcomplete_Common
             End If
@@ -879,4 +879,37 @@ Partial Friend Class AU3x8219
 
 
 #End Region
+    ''' <summary>
+    ''' Le texte de l'objet inséré dans l'entête (champ, contrôle de contenu ou forme, du type
+    ''' trouvé par ContentHeaderOK) ; objectRange reçoit son étendue. Sans objet, le texte est vide
+    ''' et objectRange reste inchangé.
+    ''' </summary>
+    Private Function TextObjet(ByVal header As MSWord.HeaderFooter, ByVal objet As TypeObjet, ByRef objectRange As MSWord.Range) As String
+        TraceHelp.DebutTrace(Me.GetType.ToString, "TextObjet")
+        Try
+            Select Case objet
+                Case TypeObjet.Field
+                    objectRange = header.Range.Fields.Item(1).Result
+                Case TypeObjet.ContentControl
+                    objectRange = header.Range.ContentControls.Item(1).Range
+                Case TypeObjet.Shape
+                    objectRange = header.Shapes.Item(1).TextFrame.TextRange
+                Case Else
+                    TraceHelp.FinTrace(Me.GetType.ToString, "TextObjet", "None")
+                    Return String.Empty
+            End Select
+            TraceHelp.FinTrace(Me.GetType.ToString, "TextObjet")
+            Return objectRange.Text
+        Catch errorException As WindowsApplicationException
+            TraceHelp.FinTrace(Me.GetType.ToString, "TextObjet")
+            Throw
+        Catch ex As System.Exception
+            Dim pioBaseException As New WindowsApplicationException("Une erreur est survenue durant la lecture du texte de l'objet de l'entête du point : " + Me.GetType.ToString, ex)
+            pioBaseException.ErrorNumber = enuExceptionNumber.AU3x8219_TextObjet_Error
+            Trace.TraceError("Error : " + pioBaseException.ToString)
+            TraceHelp.FinTrace(Me.GetType.ToString, "TextObjet")
+            Throw pioBaseException
+        End Try
+    End Function
+
 End Class

@@ -77,7 +77,7 @@ Friend Class AU3x8221
     ''' Méthode de pré-initialisation
     ''' </summary>
     ''' <remarks></remarks>
-    Public Overrides Function PreInit() As AssignedUnit.ReadyState
+    Public Overrides Function PreInit() As ReadyState
         TraceHelp.DebutTrace(Me.GetType().ToString(), "PreInit")
 
         Try
@@ -85,13 +85,13 @@ Friend Class AU3x8221
             Dim state = My.Component.PreInit.IsValidApplication(Me.Resources)
             ' On an unsupported Office or Windows setup, this returns before the working
             ' folder is emptied or Word is closed, so nothing on disk or in Word is touched.
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return state
             End If
 
             ' on vide le dossier système de travail d'Jalralor
-            FileSystem.EmptyTheFolder(Paths.Item(Me.Resources, False))
+            FileSystem.EmptyTheFolder(Paths.SourceFolder(Me.Resources, False))
 
             ' on ferme Word s'il est ouvert
             My.Component.PreInit.CommonTasks(Me.Resources.ApplicationProcessName, Me.Resources, Nothing)
@@ -129,7 +129,7 @@ Friend Class AU3x8221
     ''' Initialise la classe
     ''' </summary>
     ''' <remarks></remarks>
-    Public Overrides Function Init() As AssignedUnit.ReadyState
+    Public Overrides Function Init() As ReadyState
         TraceHelp.DebutTrace(Me.GetType().ToString(), "Init")
 
         ' These are declared outside the Try so the Finally block can reach them on every exit
@@ -212,7 +212,7 @@ Friend Class AU3x8221
     ''' Mettre ici le code de vérification de l'initialisation
     ''' </summary>
     ''' <remarks></remarks>
-    Public Overrides Function InitComplete() As AssignedUnit.ReadyState
+    Public Overrides Function InitComplete() As ReadyState
         TraceHelp.DebutTrace(Me.GetType().ToString(), "InitComplete")
 
         Try
@@ -236,14 +236,14 @@ Friend Class AU3x8221
     ''' (ex: récupération des OleDocuments ...)
     ''' </summary>
     ''' <remarks></remarks>
-    Public Overrides Function PreTest() As AssignedUnit.ReadyState
+    Public Overrides Function PreTest() As ReadyState
         TraceHelp.DebutTrace(Me.GetType().ToString(), "PreTest")
 
         Try
             ' effectue des vérifications communes / chaque UA
             Dim state = My.Component.PreTest.CommonTasks(Resources, False)
             ' Si une erreur est trouvée, alors on cesse de tester
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return state
             End If
@@ -255,7 +255,7 @@ Friend Class AU3x8221
             ' Chargement du document à manipuler
             state = My.Component.PreTest.GetDocument(Me.Resources, Me.document, Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Me.Paths)
             ' Si une erreur est trouvée, alors on cesse de tester
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return state
             End If
@@ -263,7 +263,7 @@ Friend Class AU3x8221
             ' Recherche s'il s'agit du document courant
             state = My.Component.PreTest.IsDocumentActive(Me.Resources, document)
             ' Si une erreur est trouvée, alors on cesse de tester
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return state
             End If
@@ -273,7 +273,7 @@ Friend Class AU3x8221
             state = My.Component.PreTest.ViewIncorrect(Me.Resources)
             ' The display is checked only after the document is known to be active, because
             ' the view being checked belongs to that document.
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return state
             End If
@@ -282,7 +282,7 @@ Friend Class AU3x8221
             state = My.Component.PreTest.BookmarkExists(Me.Resources, Me.document, New String() {"e01"})
             ' Bookmark "e01" must be present in the opened document. If it is missing, the
             ' returned state stops the test before the test phase starts.
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return state
             End If
 
@@ -309,7 +309,7 @@ Friend Class AU3x8221
     ''' Fin du test : restauration des paramètres et fermeture des fichiers
     ''' </summary>
     ''' <remarks></remarks>
-    Public Overrides Function TestComplete() As AssignedUnit.ReadyState
+    Public Overrides Function TestComplete() As ReadyState
         TraceHelp.DebutTrace(Me.GetType().ToString(), "TestComplete")
 
         Try
@@ -317,15 +317,15 @@ Friend Class AU3x8221
 
             ' effectue des vérifications communes / chaque UA
             Dim state = My.Component.TestComplete.CommonTasks(Me.Resources, False)
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
 
                 ' Met à jour que le code qui doit être exécuté avant la fermeture des documents
-                If state.ReadyState = ReadyState.EnuReadyState.NotReady Then
+                If state.ReadyState = ReadyState.EnuReadyState.Ko Then
                     ' Working-folder files are closed early only for a NotReady state; other
                     ' non-Ready states return at once. If closing fails, its state is returned
                     ' in place of the original one.
-                    Dim closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.Item(Resources, False), Resources)
-                    If closeState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+                    Dim closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFolder(Resources, False), Resources)
+                    If closeState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return closeState
                     End If
@@ -343,7 +343,7 @@ Friend Class AU3x8221
             My.Component.TestComplete.CloseWorkingFile(Resources, 3)
             '' ferme les autres fichiers ouverts et non sauvegardés
             state = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return state
             End If
@@ -352,17 +352,17 @@ Friend Class AU3x8221
             My.Component.TestComplete.RestoreUserParameters(Me.userParameters)
 
             ' ferme les fichiers des dossiers de travail
-            state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.Item(Resources, False), Resources)
+            state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFolder(Resources, False), Resources)
             ' This closes any files still open in the working folder and in the system folder
             ' emptied during PreInit, after the user parameters have been put back.
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return state
             End If
 
             ' Tâches de fin 
             state = My.Component.TestComplete.FinalTasks(Resources)
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return state
             End If

@@ -4,7 +4,7 @@ Imports TelbeFen.Mediaplus.Client.Plugin.Base
 Imports TelbeFen.Mediaplus.Client.Plugin.Base.Component
 Imports TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.Tools
 Imports TelbeFen.Common.Exceptions
-Imports TelbeFen.Mediaplus.Components.Office.V2016.Word.My.Component
+Imports TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.My.Component
 
 
 ''' <summary>
@@ -83,7 +83,7 @@ Friend Class AU3x8301
             readyState = My.Component.PreInit.IsValidApplication(Me.Resources)
             ' On any state other than Done, the folder is not emptied and userParameters stays
             ' unset, so Init and TestComplete would work with Nothing.
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Done Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(MyClass.GetType().ToString(), "PreInit")
                 Return readyState
             End If
@@ -165,12 +165,12 @@ Friend Class AU3x8301
             state = My.Component.TestComplete.CommonTasks(Me.Resources, False)
             ' When the state is Blocked and the folder files close, the original Blocked state is
             ' still returned, so the caller must call TestComplete again to run the restore steps.
-            If Not state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Done Then
+            If Not state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' que ce passera - t'il si le livre est encore ouverte
-                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Blocked Then
+                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim closeState As AssignedUnit.ReadyState
                     closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths(Me.Resources, False), Me.Resources)
-                    If Not closeState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Done Then
+                    If Not closeState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(MyClass.GetType().ToString(), "TestComplete")
                         Return closeState
                     End If
@@ -189,7 +189,7 @@ Friend Class AU3x8301
             ' Returning here skips RestoreUserParameters, so the user's settings stay changed
             ' until a later call gets past this check; that call repeats the document restore and
             ' the working file close.
-            If Not state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Done Then
+            If Not state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(MyClass.GetType().ToString(), "TestComplete")
                 Return state
             End If
@@ -200,13 +200,13 @@ Friend Class AU3x8301
             ' This runs after the settings are restored, so a not-Done result here leaves the
             ' settings already restored.
             state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths(Me.Resources, False), Me.Resources)
-            If Not state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Done Then
+            If Not state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(MyClass.GetType().ToString(), "TestComplete")
                 Return state
             End If
 
             state = My.Component.TestComplete.FinalTasks(Me.Resources)
-            If Not state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Done Then
+            If Not state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(MyClass.GetType().ToString(), "TestComplete")
                 Return state
             End If

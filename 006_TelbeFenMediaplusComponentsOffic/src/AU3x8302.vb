@@ -52,7 +52,7 @@ Friend Class AU3x8302
       End If
 
       'vidage du répertoire de travail
-      FileSystem.EmptyTheFolder(Me.Paths.Resources(Me.Resources, False))
+      FileSystem.EmptyTheFolder(Me.Paths.SourceFolder(Me.Resources, False))
 
       'executer Au 101  de Pre Init et recuperer eNonconso 
       My.Component.PreInit.CommonTasks(Me.Resources.ApplicationProcessName, Me.Resources, Nothing)
@@ -157,9 +157,9 @@ Friend Class AU3x8302
       If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
         ' Only a Continue state closes the files in the work and resource folders here; document
         ' and user settings are not restored on any non-Ok path.
-        If oReadyState.ReadyState = ReadyState.EnuReadyState.Continue Then
+        If oReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
           'Fermeture de tous les documents dans les répertoires \work et \ dans jalralor
-          Dim oCloseReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.Resources(Me.Resources, False), Me.Resources)
+          Dim oCloseReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.SourceFolder(Me.Resources, False), Me.Resources)
           ' A failed close is reported in place of the Continue state, which is returned only
           ' when closing succeeded.
           If oCloseReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
@@ -189,7 +189,7 @@ Friend Class AU3x8302
 
 
       'Fermeture de tous les documents dans les répertoires \work et \ dans jalralor
-      oReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.Resources(Me.Resources, False), Me.Resources)
+      oReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.SourceFolder(Me.Resources, False), Me.Resources)
 
       ' Returns before FinalTasks when any exercise file in either folder could not be closed.
       If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then

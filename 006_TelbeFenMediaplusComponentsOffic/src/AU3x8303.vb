@@ -81,7 +81,7 @@ Class AU3x8303
             ' nothing is emptied and no settings are saved.
             oReadyState = My.Component.PreInit.IsValidApplication(Resources)
 
-            If oReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If oReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return oReadyState
             End If
@@ -224,12 +224,12 @@ Class AU3x8303
             ' before returning. Any other result that is not Ready returns at once.
             oReadyState = My.Component.TestComplete.CommonTasks(Resources, False)
 
-            If oReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
-                If oReadyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Continue Then
+            If oReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If oReadyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     Dim oCloseState As Base.AssignedUnit.ReadyState
                     oCloseState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
 
-                    If oCloseState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                    If oCloseState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return oCloseState
                     End If
@@ -242,10 +242,10 @@ Class AU3x8303
             ' still open.
             My.Component.TestComplete.RestoreParamDocument(userParameters)
 
-            My.Component.TestComplete.CloseWorkingFile(Resources, AU3x1202.enuFF.FF1)
+            My.Component.TestComplete.CloseWorkingFile(Resources, 1)
 
             oReadyState = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If oReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If oReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return oReadyState
             End If
@@ -256,13 +256,13 @@ Class AU3x8303
             ' Final sweep of the working folder and of the folder emptied in PreInit.
             oReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), _
                                                                               Paths(Resources, False), Resources)
-            If oReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If oReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return oReadyState
             End If
 
             oReadyState = My.Component.TestComplete.FinalTasks(Resources)
-            If oReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If oReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return oReadyState
             End If

@@ -49,7 +49,7 @@ Friend Class AU3x8304
             Dim Rs As AssignedUnit.ReadyState = My.Component.PreInit.IsValidApplication(Resources)
             ' Stopping here leaves the folder unemptied and the user settings unsaved, and the
             ' caller gets the check's own state.
-            If Rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Init_Complete Then
+            If Rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return Rs
             End If
@@ -180,13 +180,13 @@ Friend Class AU3x8304
             Dim rs As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Resources, False)
             ' Any state other than Init_Complete ends TestComplete here, so settings are not
             ' restored and files are not closed in this pass.
-            If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Init_Complete Then
+            If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only a Setup state first closes every file in the working and source
                 ' folders. If that close fails, its own state is returned instead of the Setup
                 ' state.
-                If rs.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Setup Then
-                    Dim rs1 As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFilePath(Resources, False), Resources)
-                    If rs1.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Init_Complete Then
+                If rs.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                    Dim rs1 As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFolder(Resources, False), Resources)
+                    If rs1.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return rs1
                     End If
@@ -206,7 +206,7 @@ Friend Class AU3x8304
             rs = My.Component.TestComplete.CloseOtherFiles(Resources)
             ' rs is reused, and any failure skips restoring user settings and the final
             ' closing.
-            If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Init_Complete Then
+            If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return rs
             End If
@@ -215,15 +215,15 @@ Friend Class AU3x8304
             My.Component.TestComplete.RestoreUserParameters(userParameters)
 
             '6. Fermer tous les fichiers dans les dossiers JALRALOR ainsi que le classeur Office . De cette façon cela nous permettra d'avoir un environnement sain.
-            rs = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFilePath(Resources, False), Resources)
-            If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Init_Complete Then
+            rs = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFolder(Resources, False), Resources)
+            If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return rs
             End If
 
             ' Each step must return Init_Complete before the base TestComplete is reached.
             rs = My.Component.TestComplete.FinalTasks(Resources)
-            If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Init_Complete Then
+            If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return rs
             End If

@@ -94,7 +94,7 @@ Class AU3x8305
             resultat = My.Component.PreInit.IsValidApplication(Me.Resources)
             ' Returns before the folders are emptied, so nothing is deleted when the
             ' application is not usable.
-            If resultat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If resultat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
 
@@ -198,7 +198,7 @@ Class AU3x8305
         Try
             ' Verifie la présence de l'application
             resultat = My.Component.PreTest.CommonTasks(Me.Resources, False)
-            If resultat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If resultat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return resultat
             End If
@@ -209,28 +209,28 @@ Class AU3x8305
 
             ' Verifie la présence du bon document
             resultat = My.Component.PreTest.GetDocument(Me.Resources, document, Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Me.Paths)
-            If resultat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If resultat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return resultat
             End If
 
             ' Verifie la présence de la window active (pour la selection de texte, ...)
             resultat = My.Component.PreTest.IsDocumentActive(Me.Resources, document)
-            If resultat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If resultat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return resultat
             End If
 
             ' Vérifie que la vue document est la normale
             resultat = My.Component.PreTest.ViewIncorrect(Me.Resources)
-            If resultat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If resultat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return resultat
             End If
 
             ' Verifie la présence des bookmarks dans le document
             resultat = My.Component.PreTest.BookmarkExists(Me.Resources, document, New String() {"e01", "s01", "t01"})
-            If resultat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If resultat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return resultat
             End If
@@ -263,14 +263,14 @@ Class AU3x8305
 
         Try
             resultat = My.Component.TestComplete.CommonTasks(Me.Resources, False)
-            If resultat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
-                If resultat.ReadyState = AssignedUnit.ReadyState.EnuReadyState.NotReady Then
+            If resultat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If resultat.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim resFermeture As AssignedUnit.ReadyState
                     ' Only a NotReady result closes the files in the working folders before
                     ' returning. Other non-Ready states leave them open. If the close fails,
                     ' its result is returned instead of the original one.
                     resFermeture = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths(Me.Resources, False), Me.Resources)
-                    If resFermeture.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                    If resFermeture.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return resFermeture
                     End If
@@ -287,7 +287,7 @@ Class AU3x8305
 
             ' Ferme tous les fichiers autres que ceux d'JALRALOR
             resultat = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If resultat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If resultat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return resultat
             End If
@@ -297,14 +297,14 @@ Class AU3x8305
 
             ' Ferme tous les fichiers des répertoires JALRALOR
             resultat = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths(Me.Resources, False), Me.Resources)
-            If resultat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If resultat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return resultat
             End If
 
             ' Effectue des tâches complémentaires
             resultat = My.Component.TestComplete.FinalTasks(Me.Resources)
-            If resultat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If resultat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return resultat
             End If

@@ -90,13 +90,13 @@ Friend Class AU3x8306
             ' A non-ready application returns here before anything is changed: the folder is
             ' not emptied, the process is left running, and no settings are saved.
             Dim oReadyState As ReadyState = My.Component.PreInit.IsValidApplication(Resources)
-            If oReadyState.ReadyState <> ReadyState.enuReadyState.Ready Then
+            If oReadyState.ReadyState <> ReadyState.enuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return oReadyState
             End If
 
             'Vide le répertoire Jalralor
-            Component.FileSystem.EmptyTheFolder(Paths(Resources, False))
+            Client.Plugin.Base.Component.FileSystem.EmptyTheFolder(Paths(Resources, False))
 
             'Tue process Application
             My.Component.PreInit.CommonTasks(Resources.ApplicationProcessName, Resources, Nothing)
@@ -139,12 +139,12 @@ Friend Class AU3x8306
 
         Tools.TraceHelp.DebutTrace(Me.GetType().ToString(), "Init")
 
-        Dim oFileInfos As Component.FileInfos
+        Dim oFileInfos As Client.Plugin.Base.Component.FileInfos
 
         Try
 
             'On copie dans le répertoire de travail le fichier contenant l'Unité Affectée.
-            Dim oFolderInfos As New Component.FolderInfos
+            Dim oFolderInfos As New Client.Plugin.Base.Component.FolderInfos
             With oFolderInfos
                 .SourceFolder = Paths.SourceFilePath
                 .DestinationFolder = Paths.WorkingFolder(Resources)
@@ -152,11 +152,11 @@ Friend Class AU3x8306
             ' The destination name from "File_DestinationName_1" is read again to open the
             ' copy here and to locate it in PreTest. All three uses must point to the same
             ' file.
-            oFileInfos = New Component.FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
+            oFileInfos = New Client.Plugin.Base.Component.FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
 
 
             oFolderInfos.FileInfosList.Add(oFileInfos)
-            Component.FileSystem.FileCopy(oFolderInfos)
+            Client.Plugin.Base.Component.FileSystem.FileCopy(oFolderInfos)
 
             'Récupérer Document
             document = My.Component.ApplicationManager.Application.Documents.Open(Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")))
@@ -214,7 +214,7 @@ Friend Class AU3x8306
 
             'Tâches communes
             Dim oReadyState As ReadyState = My.Component.PreTest.CommonTasks(Resources, False)
-            If oReadyState.ReadyState <> ReadyState.enuReadyState.Ready Then
+            If oReadyState.ReadyState <> ReadyState.enuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return oReadyState
             End If
@@ -232,14 +232,14 @@ Friend Class AU3x8306
 
             'Vérifier Document
             oReadyState = My.Component.PreTest.GetDocument(Resources, document, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If oReadyState.ReadyState <> ReadyState.enuReadyState.Ready Then
+            If oReadyState.ReadyState <> ReadyState.enuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return oReadyState
             End If
 
             'Activer Document
             oReadyState = My.Component.PreTest.IsDocumentActive(Resources, document)
-            If oReadyState.ReadyState <> ReadyState.enuReadyState.Ready Then
+            If oReadyState.ReadyState <> ReadyState.enuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return oReadyState
             End If
@@ -247,21 +247,21 @@ Friend Class AU3x8306
 
             'Vérifier Vue
             oReadyState = My.Component.PreTest.ViewIncorrect(Resources)
-            If oReadyState.ReadyState <> ReadyState.enuReadyState.Ready Then
+            If oReadyState.ReadyState <> ReadyState.enuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return oReadyState
             End If
 
             'Verifier présence du tabulation avant le numéro de paragraphe
             oReadyState = My.Component.PreTest.IsNumberparagraphOK(Resources, document, documentManager)
-            If oReadyState.ReadyState <> ReadyState.enuReadyState.Ready Then
+            If oReadyState.ReadyState <> ReadyState.enuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return oReadyState
             End If
 
             'Verifier l'existence des signets 
             oReadyState = My.Component.PreTest.BookmarkExists(Resources, document, {"e01", "s01"})
-            If oReadyState.ReadyState <> ReadyState.enuReadyState.Ready Then
+            If oReadyState.ReadyState <> ReadyState.enuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return oReadyState
             End If
@@ -314,16 +314,16 @@ Friend Class AU3x8306
 
             'Tâches communes
             Dim oReadyState As ReadyState = My.Component.TestComplete.CommonTasks(Resources, False)
-            If oReadyState.ReadyState <> ReadyState.enuReadyState.Ready Then
+            If oReadyState.ReadyState <> ReadyState.enuReadyState.Ok Then
                 ' Only a FatalError closes the files in the working and Jalralor folders
                 ' before returning. If that close fails, its state is returned instead of the
                 ' original one. Any other non-ready state returns at once, with nothing closed
                 ' and no settings restored.
-                If oReadyState.ReadyState = ReadyState.enuReadyState.FatalError Then
+                If oReadyState.ReadyState = ReadyState.enuReadyState.Ko Then
                     ' The working folder and the Jalralor folder are both passed, so files
                     ' left open in either are closed.
                     Dim oCloseReadyState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
-                    If oCloseReadyState.ReadyState <> ReadyState.enuReadyState.Ready Then
+                    If oCloseReadyState.ReadyState <> ReadyState.enuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return oCloseReadyState
                     End If
@@ -339,7 +339,7 @@ Friend Class AU3x8306
             'Fermer fichier de travail
             My.Component.TestComplete.CloseWorkingFile(Resources, 1)
             oReadyState = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If oReadyState.ReadyState <> ReadyState.enuReadyState.Ready Then
+            If oReadyState.ReadyState <> ReadyState.enuReadyState.Ok Then
 
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return oReadyState
@@ -349,14 +349,14 @@ Friend Class AU3x8306
             My.Component.TestComplete.RestoreUserParameters(userParameters)
 
             oReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
-            If oReadyState.ReadyState <> ReadyState.enuReadyState.Ready Then
+            If oReadyState.ReadyState <> ReadyState.enuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return oReadyState
             End If
 
 
             oReadyState = My.Component.TestComplete.FinalTasks(Resources)
-            If oReadyState.ReadyState <> ReadyState.enuReadyState.Ready Then
+            If oReadyState.ReadyState <> ReadyState.enuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return oReadyState
             End If

@@ -89,7 +89,7 @@ Friend Class AU3x8307
         Try
             'Checks if all applications and folders are ok
             Dim retour As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.PreInit.IsValidApplication(Resources)
-            If retour.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.READY Then
+            If retour.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return retour
             End If
@@ -241,7 +241,7 @@ Friend Class AU3x8307
 
             'Common tasks
             Dim retour As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks(Resources)
-            If retour.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.READY Then
+            If retour.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return retour
             End If
@@ -254,42 +254,42 @@ Friend Class AU3x8307
 
             'Get the first document of the Word File
             retour = My.Component.PreTest.GetDocument(Resources, document, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If retour.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.READY Then
+            If retour.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return retour
             End If
 
             'Is the word document opened?
             retour = My.Component.PreTest.IsDocumentActive(Resources, document)
-            If retour.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.READY Then
+            If retour.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return retour
             End If
 
             'Check word main view
             retour = My.Component.PreTest.ViewIncorrect(Resources)
-            If retour.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.READY Then
+            If retour.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return retour
             End If
 
             'Test bookmark exists
             retour = My.Component.PreTest.BookmarkExists(Resources, document, New String() {"e01", "s01", "s02", "s03", "s04", "s05", "s06"})
-            If retour.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.READY Then
+            If retour.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return retour
             End If
 
             'Test paragraphs count
             retour = My.Component.PreTest.IsNumberparagraphOK(Resources, document, documentManager)
-            If retour.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.READY Then
+            If retour.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return retour
             End If
 
             'test theme
             retour = My.Component.PreTest.isCorrectTheme(Resources, initThemeProperties, document.DocumentTheme)
-            If retour.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.READY Then
+            If retour.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return retour
             End If
@@ -327,14 +327,14 @@ Friend Class AU3x8307
             If isFindReplaceDBoxOpened Then dialogBox.CloseFindReplaceDialogBox(My.Component.ApplicationManager.getProcess.MainWindowHandle)
 
             retour = My.Component.TestComplete.CommonTasks(Resources)
-            If retour.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.READY Then
+            If retour.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only a NOT_READY result closes the files in the working folders before
                 ' returning. Any other non-ready state is returned as it is, and no settings
                 ' are restored in either case.
-                If (retour.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.NOT_READY) Then
+                If (retour.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko) Then
                     'We check existing file(s) when the work is reconced ok by the user
                     Dim mobjReturn As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
-                    If mobjReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.READY Then
+                    If mobjReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return mobjReturn
                     End If
@@ -356,7 +356,7 @@ Friend Class AU3x8307
             ' The user settings are restored and the folders emptied only when CloseOtherFiles
             ' is ready, so an early return here leaves the saved user settings unrestored for
             ' this call.
-            If retour.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.READY Then
+            If retour.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return retour
             End If
@@ -366,7 +366,7 @@ Friend Class AU3x8307
 
             'Final tasks
             retour = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
-            If retour.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.READY Then
+            If retour.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return retour
             End If
@@ -374,7 +374,7 @@ Friend Class AU3x8307
             ' FinalTasks runs only after every file is closed and the user settings are
             ' restored.
             retour = My.Component.TestComplete.FinalTasks(Resources)
-            If retour.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.READY Then
+            If retour.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return retour
             End If

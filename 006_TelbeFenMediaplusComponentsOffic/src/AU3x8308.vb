@@ -61,7 +61,7 @@ Friend Class AU3x8308
 
             ' Returning here leaves the work folders and saved settings untouched when the
             ' application check fails.
-            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Every exit ends the trace opened by DebutTrace, so each return and throw is
                 ' preceded by FinTrace.
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
@@ -69,7 +69,7 @@ Friend Class AU3x8308
             End If
 
             ' Nettoyage des dossiers locaux Syracuse et ICE avant copie des modèles
-            PluginComponent.FileSystem.EmptyTheFolder(Me.Paths.JalralorFilePath(Me.Resources, False))
+            PluginComponent.FileSystem.EmptyTheFolder(Me.Paths.SourceFolder(Me.Resources, False))
 
             ' Supprime le fichier de condigurations et supprime et enregistre  la clé
             ' de registre contenant "le nom de l'application"
@@ -167,16 +167,16 @@ Friend Class AU3x8308
             Dim returnState As AssignedUnit.ReadyState
             returnState = My.Component.TestComplete.CommonTasks(Me.Resources, False)
 
-            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only NeedIntervention tries to close the files in the work folders. If that
                 ' close does not end Ready, its state is returned. Otherwise the first state
                 ' is returned, so no settings are restored on this path.
-                If returnState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.NeedIntervention Then
+                If returnState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     'ajout du 27/01/2011 : avant CloseOtherFiles
                     Dim closeState As AssignedUnit.ReadyState
-                    closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.JalralorFilePath(Me.Resources, False), Me.Resources)
+                    closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.SourceFolder(Me.Resources, False), Me.Resources)
                     'correction pour syraclient 1.7.x : ajout du 05/01/2012 : si abort -> on sort car fichiers ouverts
-                    If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                    If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return closeState
                     End If
@@ -194,7 +194,7 @@ Friend Class AU3x8308
             ' again repeats the document settings restore and the working file close above.
             returnState = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
 
-            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return returnState
@@ -204,16 +204,16 @@ Friend Class AU3x8308
             My.Component.TestComplete.RestoreUserParameters(userParameters)
 
             'ajout du 27/01/2011 : avant CloseOtherFiles
-            returnState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.JalralorFilePath(Me.Resources, False), Me.Resources)
+            returnState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.SourceFolder(Me.Resources, False), Me.Resources)
             'correction pour syraclient 1.7.x : ajout du 05/01/2012 : si abort -> on sort car fichiers ouverts
-            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return returnState
             End If
 
             'Nettoyage
             returnState = My.Component.TestComplete.FinalTasks(Me.Resources)
-            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return returnState
             End If

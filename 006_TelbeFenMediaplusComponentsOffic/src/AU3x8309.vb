@@ -72,7 +72,7 @@ Friend Class AU3x8309 : Inherits AssignedUnitModel
         ' steps are skipped.
         Try
             retour = My.Component.PreInit.IsValidApplication(Resources)
-            If retour.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If retour.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return retour
             End If
@@ -156,7 +156,7 @@ Friend Class AU3x8309 : Inherits AssignedUnitModel
 
             ' Opened for writing. When the key does not exist, nothing is saved, both lists
             ' stay Nothing and the dictionary list is left alone.
-            Dim regKey As RegistryKey = Registry.CurrentUser.OpenSubKey(CUSTOM_DICTIONARY, True)
+            Dim regKey As RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(CUSTOM_DICTIONARY, True)
             If regKey IsNot Nothing Then
                 registryOldDictionnaries = New List(Of AU3x8309.RegistryValue)
                 registryNewDictionnaries = New List(Of AU3x8309.RegistryValue)
@@ -264,7 +264,7 @@ Friend Class AU3x8309 : Inherits AssignedUnitModel
             'Etape commune à la plupart des UT
             '---------------------------------------------------------------------------------------------
             retour = My.Component.PreTest.CommonTasks(Resources, False)
-            If retour.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If retour.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return retour
             End If
@@ -272,19 +272,19 @@ Friend Class AU3x8309 : Inherits AssignedUnitModel
             My.Component.ApplicationManager.Activate()
 
             retour = My.Component.PreTest.GetDocument(Resources, Me.document, Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If retour.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If retour.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return retour
             End If
             retour = My.Component.PreTest.IsDocumentActive(Me.Resources, Me.document)
-            If retour.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If retour.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return retour
             End If
 
             '-----------------------------------------------------------------------------------------
             retour = My.Component.PreTest.ViewIncorrect(Resources)
-            If retour.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If retour.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return retour
             End If
@@ -292,7 +292,7 @@ Friend Class AU3x8309 : Inherits AssignedUnitModel
             '-----------------------------------------------------------------------------------------
             retour = My.Component.PreTest.BookmarkExists(Resources, document, New String() {"e01", "s01", "s02"})
             ' All three bookmarks e01, s01 and s02 must exist for the pretest to go on.
-            If retour.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If retour.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return retour
             End If
@@ -300,7 +300,7 @@ Friend Class AU3x8309 : Inherits AssignedUnitModel
             '-----------------------------------------------------------------------------------------
             retour = My.Component.PreTest.IsNumberparagraphOK(Resources, document, Me.documentManager)
             ' Compares the current paragraph count with the baseline held in documentManager.
-            If retour.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If retour.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return retour
             End If
@@ -341,13 +341,13 @@ Friend Class AU3x8309 : Inherits AssignedUnitModel
         Try
 
             retour = My.Component.TestComplete.CommonTasks(Resources, False)
-            If retour.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If retour.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only a stopped step closes the open files, without saving. Any other state
                 ' that is not ready returns right away.
-                If retour.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.IsStopped Then
+                If retour.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     'je dois supprimer les documents ouverts sans les sauvegarder 
                     Dim closeRetour As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
-                    If closeRetour.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+                    If closeRetour.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return closeRetour
                     End If
@@ -365,7 +365,7 @@ Friend Class AU3x8309 : Inherits AssignedUnitModel
             ' The working file is closed before the other files and before the user parameters
             ' are restored.
             retour = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If retour.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If retour.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return retour
             End If
@@ -374,7 +374,7 @@ Friend Class AU3x8309 : Inherits AssignedUnitModel
 
             ' Closes whatever is still open from the working folder and the step folder.
             retour = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
-            If retour.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If retour.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return retour
             End If
@@ -390,7 +390,7 @@ Friend Class AU3x8309 : Inherits AssignedUnitModel
             My.Component.ApplicationManager.QuitApplication()
 
             retour = My.Component.TestComplete.FinalTasks(Resources)
-            If retour.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If retour.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return retour
             End If
@@ -431,7 +431,7 @@ Friend Class AU3x8309 : Inherits AssignedUnitModel
 
         TraceHelp.DebutTrace(Me.GetType.ToString, "ResetRegistry")
         Try
-            regKey = Registry.CurrentUser.OpenSubKey(CUSTOM_DICTIONARY, True)
+            regKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(CUSTOM_DICTIONARY, True)
             If regKey IsNot Nothing Then
                 ' Clearing first removes JALRALOR.DIC and the shifted names. Restore then
                 ' writes only the original entries.

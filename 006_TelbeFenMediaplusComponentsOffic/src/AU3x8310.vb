@@ -103,7 +103,7 @@ Partial Friend Class AU3x8310
             ' If the application check fails, the method returns before any setting is saved
             ' or any registry value is touched.
             Dim ret As ReadyState = My.Component.PreInit.IsValidApplication(Resources)
-            If ret.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return ret
             End If
@@ -120,7 +120,7 @@ Partial Friend Class AU3x8310
             Me.DeleteDictionaryCreated()
 
             ' The key is opened writable because its values are deleted and written again.
-            Dim regKey As Microsoft.Win32.RegistryKey = Registry.CurrentUser.OpenSubKey(AU3x8310.CUSTOM_DICTIONARY, True)
+            Dim regKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(AU3x8310.CUSTOM_DICTIONARY, True)
 
             If Not regKey Is Nothing Then
 
@@ -208,7 +208,7 @@ Partial Friend Class AU3x8310
             ' Each check runs in turn, and the first result that is not Ready is returned at
             ' once.
             Dim ret As ReadyState = My.Component.PreTest.CommonTasks(Resources, False)
-            If ret.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return ret
             End If
@@ -216,32 +216,32 @@ Partial Friend Class AU3x8310
             My.Component.ApplicationManager.Activate()
 
             ret = My.Component.PreTest.GetDocument(Resources, Me.document, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If ret.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return ret
             End If
 
             ret = My.Component.PreTest.IsDocumentActive(Resources, Me.document)
-            If ret.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return ret
             End If
 
             ret = My.Component.PreTest.ViewIncorrect(Resources)
-            If ret.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return ret
             End If
 
             ' The document must still contain the bookmarks e01, s01 and s02.
             ret = My.Component.PreTest.BookmarkExists(Resources, Me.document, "e01", "s01", "s02")
-            If ret.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return ret
             End If
 
             ret = My.Component.PreTest.IsNumberparagraphOK(Resources, Me.document, Me.documentManager)
-            If ret.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return ret
             End If
@@ -268,12 +268,12 @@ Partial Friend Class AU3x8310
 
         Try
             Dim ret As ReadyState = My.Component.TestComplete.CommonTasks(Resources, False)
-            If ret.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' Only NotReady closes the files in the working folders before returning. Any
                 ' other state is returned without cleanup.
-                If ret.ReadyState = ReadyState.EnuReadyState.NotReady Then
+                If ret.ReadyState = ReadyState.EnuReadyState.Ko Then
                     ret = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
-                    If ret.ReadyState <> ReadyState.EnuReadyState.Ready Then
+                    If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return ret
                     End If
@@ -288,7 +288,7 @@ Partial Friend Class AU3x8310
             My.Component.TestComplete.CloseWorkingFile(Resources)
 
             ret = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If ret.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return ret
             End If
@@ -298,7 +298,7 @@ Partial Friend Class AU3x8310
             My.Component.TestComplete.RestoreUserParameters(userParameters)
 
             ret = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
-            If ret.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return ret
             End If
@@ -307,7 +307,7 @@ Partial Friend Class AU3x8310
             My.Component.ApplicationManager.QuitApplication()
 
             ret = My.Component.TestComplete.FinalTasks(Resources)
-            If ret.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return ret
             End If

@@ -67,7 +67,7 @@ Class AU3x8311
             enuReadyState = IsValidApplication(Me.Resources)
             ' A failed check returns before anything else runs. The folder is not emptied,
             ' Word is not started and userParameters stays Nothing.
-            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return enuReadyState
             End If
@@ -83,14 +83,14 @@ Class AU3x8311
             userParameters = SaveUserParameters(Me.Resources)
 
 
-        Catch ex As Editions.Common.Exceptions.WindowsApplicationException
+        Catch ex As TelbeFen.Common.Exceptions.WindowsApplicationException
             AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
             ' This is rethrown as is, so an ErrorNumber set further down is not overwritten by
             ' this phase's number.
             Throw
 
         Catch ex As Exception
-            Dim exc As New Editions.Common.Exceptions.WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase de pré - initialisation de la classe : ", Me.GetType.ToString), ex)
+            Dim exc As New TelbeFen.Common.Exceptions.WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase de pré - initialisation de la classe : ", Me.GetType.ToString), ex)
 
             exc.ErrorNumber = CInt(enuExceptionNumber.AU3x8311_PreInit_Error)
             Trace.TraceError(String.Concat("Error : ", exc.ToString))
@@ -130,12 +130,12 @@ Class AU3x8311
 
             My.Component.Init.FinalTasks(Resources, Paths)
 
-        Catch ex As Editions.Common.Exceptions.WindowsApplicationException
+        Catch ex As TelbeFen.Common.Exceptions.WindowsApplicationException
             AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Init")
             Throw
 
         Catch ex As Exception
-            Dim exc As New Editions.Common.Exceptions.WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase d'initialisation de la classe : ", Me.GetType.ToString), ex)
+            Dim exc As New TelbeFen.Common.Exceptions.WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase d'initialisation de la classe : ", Me.GetType.ToString), ex)
 
             exc.ErrorNumber = CInt(enuExceptionNumber.AU3x8311_Init_Error)
             Trace.TraceError(String.Concat("Error : ", exc.ToString))
@@ -156,7 +156,7 @@ Class AU3x8311
         Try
             Dim enuReadyState As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
             enuReadyState = My.Component.PreTest.CommonTasks(Me.Resources, False)
-            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return enuReadyState
             End If
@@ -169,36 +169,36 @@ Class AU3x8311
             ' skipped.
             enuReadyState = GetDocument(Me.Resources, Me.document, Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Paths)
 
-            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return enuReadyState
             End If
 
             enuReadyState = IsDocumentActive(Me.Resources, document)
-            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return enuReadyState
             End If
 
             enuReadyState = ViewIncorrect(Me.Resources)
-            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return enuReadyState
             End If
 
             ' The learner's test requires a bookmark named "e01" in the document.
             enuReadyState = BookmarkExists(Me.Resources, document, {"e01"})
-            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return enuReadyState
             End If
 
-        Catch ex As Editions.Common.Exceptions.WindowsApplicationException
+        Catch ex As TelbeFen.Common.Exceptions.WindowsApplicationException
             AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw
 
         Catch ex As Exception
-            Dim exc As New Editions.Common.Exceptions.WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase de pré-test de la classe : ", Me.GetType.ToString), ex)
+            Dim exc As New TelbeFen.Common.Exceptions.WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase de pré-test de la classe : ", Me.GetType.ToString), ex)
 
             exc.ErrorNumber = CInt(enuExceptionNumber.AU3x8311_PreTest_Error)
             Trace.TraceError(String.Concat("Error : ", exc.ToString))
@@ -210,9 +210,9 @@ Class AU3x8311
         Return MyBase.PreTest()
     End Function
 
-    Public Overrides Function Test() As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
+    Public Overrides Function Test(ByRef result As TelbeFen.Mediaplus.Client.Plugin.Interfaces.AssignedUnit.Result) As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
         ' This phase adds no checks of its own.
-        Return MyBase.Test()
+        Return MyBase.Test(result)
     End Function
 
     Public Overrides Function TestComplete() As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
@@ -221,14 +221,14 @@ Class AU3x8311
             Dim enuReadyState As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
 
             enuReadyState = My.Component.TestComplete.CommonTasks(Me.Resources, False)
-            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
-                If enuReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.NotReady Then
+            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If enuReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
 
                     ' When the common tasks report NotReady, the working files are closed
                     ' before returning. If that closing fails, its state is returned instead
                     ' of NotReady. Other non-Ready states return without closing anything.
                     Dim closeReadyState As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Me.Resources), Paths(Me.Resources, False), Me.Resources)
-                    If closeReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                    If closeReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return closeReadyState
                     End If
@@ -244,7 +244,7 @@ Class AU3x8311
             CloseWorkingFile(Me.Resources, 1)
 
             enuReadyState = CloseOtherFiles(Resources)
-            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return enuReadyState
             End If
@@ -256,23 +256,23 @@ Class AU3x8311
             ' This uses the same folders as the NotReady branch above, so both exit paths
             ' clean up the same places.
             enuReadyState = CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Me.Resources), Paths(Me.Resources, False), Me.Resources)
-            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return enuReadyState
             End If
 
             enuReadyState = My.Component.TestComplete.FinalTasks(Me.Resources)
-            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return enuReadyState
             End If
 
-        Catch ex As Editions.Common.Exceptions.WindowsApplicationException
+        Catch ex As TelbeFen.Common.Exceptions.WindowsApplicationException
             AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw
 
         Catch ex As Exception
-            Dim exc As New Editions.Common.Exceptions.WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase du testcomplete de la classe : ", Me.GetType.ToString), ex)
+            Dim exc As New TelbeFen.Common.Exceptions.WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase du testcomplete de la classe : ", Me.GetType.ToString), ex)
 
             exc.ErrorNumber = CInt(enuExceptionNumber.AU3x8311_TestComplete_Error)
             Trace.TraceError(String.Concat("Error : ", exc.ToString))

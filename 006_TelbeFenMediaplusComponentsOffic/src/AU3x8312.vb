@@ -163,7 +163,7 @@ Friend Class AU3x8312
             ' changed: the folder is not emptied, instances are not closed and user parameters
             ' are not saved.
             Dim readyState = My.Component.PreInit.IsValidApplication(Resources)
-            If Not (readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If Not (readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return readyState
             End If
@@ -210,7 +210,7 @@ Friend Class AU3x8312
             ' 1 ]  vérifications toutes taches
             readyState = My.Component.PreTest.CommonTasks(Me.Resources, False)
             'controle 1
-            If Not (readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If Not (readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return readyState
             End If
@@ -220,14 +220,14 @@ Friend Class AU3x8312
             ' Récupére le document 
             readyState = My.Component.PreTest.GetDocument(Me.Resources, document, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
             'controle 2
-            If Not (readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If Not (readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return readyState
             End If
 
             readyState = My.Component.PreTest.IsDocumentActive(Me.Resources, document)
             'controle 3
-            If Not (readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If Not (readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
 
                 Return readyState
@@ -236,14 +236,14 @@ Friend Class AU3x8312
             ' vue incorrecte
             readyState = My.Component.PreTest.ViewIncorrect(Me.Resources)
             'controle 4
-            If Not (readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If Not (readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return readyState
             End If
             ' signets  
             readyState = My.Component.PreTest.BookmarkExists(Me.Resources, document, {"e01", "s01"})
             'controle 4
-            If Not (readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If Not (readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
 
                 Return readyState
@@ -251,7 +251,7 @@ Friend Class AU3x8312
             ' calcule le nombre de paragraphe ajouté
             readyState = My.Component.PreTest.IsNumberparagraphOK(Me.Resources, document, documentManager)
             'controle 4
-            If Not (readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If Not (readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
 
                 Return readyState
@@ -285,13 +285,13 @@ Friend Class AU3x8312
             'action commune
             readyState = My.Component.TestComplete.CommonTasks(Resources, False)
             'controle 
-            If Not (readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If Not (readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 ' Only a Fail state triggers closing the files in the working and source
                 ' folders. If that close is itself not OK, its state is returned instead of
                 ' the Fail.
-                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Fail Then
+                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim readyStateLocal = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Resources), Me.Paths(Me.Resources, False), Resources)
-                    If Not (readyStateLocal.ReadyState = AssignedUnit.ReadyState.EnuReadyState.OK) Then
+                    If Not (readyStateLocal.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                         TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                         Return readyStateLocal
                     End If
@@ -312,7 +312,7 @@ Friend Class AU3x8312
             'fermeture des fichiers d'intersession ouverts durant le test de l'application sans erreur
             readyState = My.Component.TestComplete.CloseOtherFiles(Resources)
             'controle 
-            If Not (readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If Not (readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 ' Returning here leaves RestoreUserParameters and the closing of the working
                 ' folders undone.
                 TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
@@ -325,7 +325,7 @@ Friend Class AU3x8312
             'fermeture des fichiers ouverts dans les repertoires de travail et Source de Jalralor
             readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Resources), Me.Paths(Me.Resources, False), Resources)
             'controle 
-            If Not (readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If Not (readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return readyState
             End If
@@ -333,7 +333,7 @@ Friend Class AU3x8312
             'Actions finales 
             readyState = My.Component.TestComplete.FinalTasks(Resources)
             'controle 
-            If Not (readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If Not (readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return readyState
             End If

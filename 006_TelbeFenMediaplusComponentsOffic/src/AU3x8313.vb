@@ -60,7 +60,7 @@ Friend Class AU3x8313
             ' An invalid application returns before the folder is emptied or any settings are
             ' saved, so that run leaves nothing behind to restore.
             Dim rsTemp As ReadyState = My.Component.PreInit.IsValidApplication(Resources)
-            If Not (rsTemp.ReadyState = ReadyState.EnuReadyState.Success) Then
+            If Not (rsTemp.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return rsTemp
             End If
@@ -187,7 +187,7 @@ Friend Class AU3x8313
 
         Try
             Dim rsTemp As ReadyState = My.Component.PreTest.CommonTasks(Resources, False)
-            If Not (rsTemp.ReadyState = ReadyState.EnuReadyState.Success) Then
+            If Not (rsTemp.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return rsTemp
             End If
@@ -200,7 +200,7 @@ Friend Class AU3x8313
             ' Vérification des conditions du document
             '
             rsTemp = My.Component.PreTest.GetDocument(Resources, Me.document, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If Not (rsTemp.ReadyState = ReadyState.EnuReadyState.Success) Then
+            If Not (rsTemp.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return rsTemp
             End If
@@ -208,7 +208,7 @@ Friend Class AU3x8313
             ' This fails if the learner has switched to another document, and the test is then
             ' not run.
             rsTemp = My.Component.PreTest.IsDocumentActive(Resources, document)
-            If Not (rsTemp.ReadyState = ReadyState.EnuReadyState.Success) Then
+            If Not (rsTemp.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return rsTemp
             End If
@@ -219,7 +219,7 @@ Friend Class AU3x8313
             rsTemp = My.Component.PreTest.ViewIncorrect(Resources)
 
             ' A failed view check returns its state without scoring.
-            If Not (rsTemp.ReadyState = ReadyState.EnuReadyState.Success) Then
+            If Not (rsTemp.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return rsTemp
             End If
@@ -233,7 +233,7 @@ Friend Class AU3x8313
             rsTemp = My.Component.PreTest.BookmarkExists(Resources, document, New String() {"e01"})
             ' Bookmark e01 must still be in the working document; if it is missing, this
             ' returns that state instead of going on to Test.
-            If Not (rsTemp.ReadyState = ReadyState.EnuReadyState.Success) Then
+            If Not (rsTemp.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return rsTemp
             End If
@@ -268,7 +268,7 @@ Friend Class AU3x8313
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_SRF")
-                Return New ReadyState(ReadyState.EnuReadyState.Success)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' bonne réponse
@@ -292,7 +292,7 @@ Friend Class AU3x8313
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Ok")
-        Return New ReadyState(ReadyState.EnuReadyState.Success)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As ReadyState
@@ -301,15 +301,15 @@ Friend Class AU3x8313
         Try
             Dim rsTemp As ReadyState
             rsTemp = My.Component.TestComplete.CommonTasks(Resources, False)
-            If Not (rsTemp.ReadyState = ReadyState.EnuReadyState.Success) Then
+            If Not (rsTemp.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 ' For a recoverable error, only the working folders are cleaned up. If that
                 ' works, the original recoverable state is still returned, and the settings
                 ' and pane visibility are not restored.
-                If rsTemp.ReadyState = ReadyState.EnuReadyState.Error_Recoverable Then
+                If rsTemp.ReadyState = ReadyState.EnuReadyState.Ko Then
                     ' Lorsque l'erreur est recouvrable (par exemple, aucun document actif), il est possible de poursuivre.
                     Dim resultOfRecoveryFunction As ReadyState
                     resultOfRecoveryFunction = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Resources), Me.Paths(Resources, False), Resources)
-                    If Not (resultOfRecoveryFunction.ReadyState = ReadyState.EnuReadyState.Success) Then
+                    If Not (resultOfRecoveryFunction.ReadyState = ReadyState.EnuReadyState.Ok) Then
                         TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                         Return resultOfRecoveryFunction
                     End If
@@ -336,7 +336,7 @@ Friend Class AU3x8313
 
             ' A failure here returns before the user's Word settings are restored and before
             ' the working folder is deleted.
-            If Not (rsTemp.ReadyState = ReadyState.EnuReadyState.Success) Then
+            If Not (rsTemp.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return rsTemp
             End If
@@ -349,7 +349,7 @@ Friend Class AU3x8313
 
             ' This is the same cleanup as the recoverable path, run only after the user's
             ' settings have been restored.
-            If Not (rsTemp.ReadyState = ReadyState.EnuReadyState.Success) Then
+            If Not (rsTemp.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return rsTemp
             End If
@@ -357,7 +357,7 @@ Friend Class AU3x8313
             ' Each cleanup step returns its own failure state, so the caller can tell which
             ' one stopped the sequence.
             rsTemp = My.Component.TestComplete.FinalTasks(Resources)
-            If Not (rsTemp.ReadyState = ReadyState.EnuReadyState.Success) Then
+            If Not (rsTemp.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return rsTemp
             End If

@@ -5,7 +5,7 @@ Imports TelbeFen.Mediaplus.Client.Plugin.Interfaces.AssignedUnit
 Imports TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.Tools
 Imports TelbeFen.Mediaplus.Components.Office.V2016.Word.Component
 Imports TelbeFen.Mediaplus.Client.Plugin.Interfaces
-Imports TelbeFen.Mediaplus.Components.Office.V2016.Word.My.Component
+Imports TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.My.Component
 ''' <summary>
 ''' Exercise step driven through the phases PreInit, Init, InitComplete, PreTest, Test and
 ''' TestComplete. Fields set in one phase are read in later ones, so the phases must run in that
@@ -72,7 +72,7 @@ Friend Class AU3x8315
 
                'Vérification de la validité de l'application
                Dim currentState As ReadyState = My.Component.PreInit.IsValidApplication(Me.Resources)
-               If currentState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+               If currentState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                    Return currentState
                End If
 
@@ -205,7 +205,7 @@ Friend Class AU3x8315
 		Try
 
                Dim currentState As ReadyState = My.Component.PreTest.CommonTasks(Me.Resources, False)
-               If currentState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+               If currentState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                    TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                    Return currentState
                End If
@@ -215,26 +215,26 @@ Friend Class AU3x8315
                '=====FIN RG_008=====
 
                currentState = My.Component.PreTest.GetDocument(Resources, document, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-               If currentState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+               If currentState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                    TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                    Return currentState
                End If
 
                currentState = My.Component.PreTest.IsDocumentActive(Resources, document)
-               If currentState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+               If currentState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                    TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                    Return currentState
                End If
 
                currentState = My.Component.PreTest.ViewIncorrect(Resources)
-               If currentState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+               If currentState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                    TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                    Return currentState
                End If
 
                ' The exercise requires the bookmark "e01" in the working document.
                currentState = My.Component.PreTest.BookmarkExists(Me.Resources, document, New String() {"e01"})
-               If currentState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+               If currentState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                    TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                    Return currentState
                End If
@@ -287,13 +287,13 @@ Friend Class AU3x8315
 				result.Score = 0
 				result.Message = Resources.GetStringValue("Html_Response_SRF")
 				TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-				Return New ReadyState(ReadyState.EnuReadyState.Ready)
+				Return New ReadyState(ReadyState.EnuReadyState.Ok)
 				
 			ElseIf strTitle.ToLower <> "cleanair" Then
 				result.Score = 0
 				result.Message = Resources.GetStringValue("Html_Response_B")
 				TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-				Return New ReadyState(ReadyState.EnuReadyState.Ready)
+				Return New ReadyState(ReadyState.EnuReadyState.Ok)
 			Else
 				result.Score = 100
 				result.Message = Me.Resources.HtmlWellDone
@@ -316,7 +316,7 @@ Friend Class AU3x8315
 			objCommon = Nothing
 		End Try
 
-		Return New ReadyState(ReadyState.EnuReadyState.Ready)
+		Return New ReadyState(ReadyState.EnuReadyState.Ok)
 		
 		
 	End Function
@@ -330,13 +330,13 @@ Friend Class AU3x8315
 		TraceHelp.DebutTrace(Me.GetType.ToString, "TestComplete")
 		Try
 			Dim currentState As ReadyState = My.Component.TestComplete.CommonTasks(Me.Resources, False)
-			If currentState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+			If currentState.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				' Only an Unready state triggers closing every file in the working folders
 				' before returning. If that close fails, its state is returned instead. Other
 				' states that are not Ready return without closing anything.
-				If currentState.ReadyState = ReadyState.EnuReadyState.Unready Then
+				If currentState.ReadyState = ReadyState.EnuReadyState.Ko Then
 					Dim objReadyState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths(Me.Resources, False), Me.Resources)
-					If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+					If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
 						TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
 						Return objReadyState
 					End If
@@ -355,7 +355,7 @@ Friend Class AU3x8315
                My.Component.TestComplete.CloseWorkingFile(Resources, 1)
 
                currentState = My.Component.TestComplete.CloseOtherFiles(Resources)
-               If currentState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+               If currentState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                    TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                    Return currentState
                End If
@@ -366,14 +366,14 @@ Friend Class AU3x8315
                ' Runs after the user parameters are restored and after the working file and other
                ' files are closed. Any file still open in the working folders is then closed.
                currentState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths(Me.Resources, False), Me.Resources)
-               If currentState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+               If currentState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                    TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                    Return currentState
                End If
 
                'Tâches finales
                currentState = My.Component.TestComplete.FinalTasks(Resources)
-               If currentState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+               If currentState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                    TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                    Return currentState
                End If

@@ -108,7 +108,7 @@ Partial Friend Class AU3x8401
             Dim enuReadyState As Base.AssignedUnit.ReadyState = My.Component.PreInit.IsValidApplication(Resources)
             ' An early return skips emptying the folder and saving the user parameters, so
             ' userParameters stays unset. MyBase.PreInit is not called either.
-            If enuReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ReadyToProcess Then
+            If enuReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return enuReadyState
             End If
@@ -240,7 +240,7 @@ Partial Friend Class AU3x8401
 
             'Traitement commun
             Dim enuReadyState As Base.AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks(Resources, False)
-            If enuReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ReadyToProcess Then
+            If enuReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return enuReadyState
             End If
@@ -251,33 +251,33 @@ Partial Friend Class AU3x8401
 
             'Récupération du document (stocké dans le mapping)
             enuReadyState = My.Component.PreTest.GetDocument(Resources, document, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If enuReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ReadyToProcess Then
+            If enuReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return enuReadyState
             End If
 
             enuReadyState = My.Component.PreTest.IsDocumentActive(Resources, document)
-            If enuReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ReadyToProcess Then
+            If enuReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return enuReadyState
             End If
 
             'Vérification de la vue
             enuReadyState = My.Component.PreTest.ViewIncorrect(Resources)
-            If enuReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ReadyToProcess Then
+            If enuReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return enuReadyState
             End If
 
             ' Both bookmarks, "e01" and "s01", are required.
             enuReadyState = My.Component.PreTest.BookmarkExists(Resources, document, {"e01", "s01"})
-            If enuReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ReadyToProcess Then
+            If enuReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return enuReadyState
             End If
 
             enuReadyState = My.Component.PreTest.IsNumberparagraphOK(Resources, document, documentManager)
-            If enuReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ReadyToProcess Then
+            If enuReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return enuReadyState
             End If
@@ -311,14 +311,14 @@ Partial Friend Class AU3x8401
             ' On ErrorOccured, the files in the working and source folders are closed first. If
             ' that close fails, its state is returned. Otherwise the check below still returns the
             ' original error.
-            If enuReadyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.ErrorOccured Then
-                Dim enuCloseState As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFilePath(Resources, False), Resources)
-                If enuCloseState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ReadyToProcess Then
+            If enuReadyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                Dim enuCloseState As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFolder(Resources, False), Resources)
+                If enuCloseState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                     Return enuCloseState
                 End If
             End If
-            If enuReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ReadyToProcess Then
+            If enuReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return enuReadyState
             End If
@@ -329,7 +329,7 @@ Partial Friend Class AU3x8401
             My.Component.TestComplete.RestoreParamDocument(userParameters)
             My.Component.TestComplete.CloseWorkingFile(Resources, 1)
             enuReadyState = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If enuReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ReadyToProcess Then
+            If enuReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return enuReadyState
             End If
@@ -338,14 +338,14 @@ Partial Friend Class AU3x8401
 
             ' This runs here only when the common tasks succeeded. The error path above has
             ' already returned.
-            enuReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFilePath(Resources, False), Resources)
-            If enuReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ReadyToProcess Then
+            enuReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFolder(Resources, False), Resources)
+            If enuReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return enuReadyState
             End If
 
             enuReadyState = My.Component.TestComplete.FinalTasks(Resources)
-            If enuReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ReadyToProcess Then
+            If enuReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return enuReadyState
             End If

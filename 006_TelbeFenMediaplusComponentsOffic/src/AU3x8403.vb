@@ -94,7 +94,7 @@ Friend Class AU3x8403
             Dim res As ReadyState = My.Component.PreInit.IsValidApplication(Me.Resources)
             ' Returning here leaves the working folder untouched when the application is not
             ' valid.
-            If res.ReadyState <> ReadyState.EnuReadyState.ReadyForIni Then
+            If res.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return res
             End If
@@ -224,7 +224,7 @@ Friend Class AU3x8403
         Try
             ' Ensemble des tâches préparatoires communes
             Dim res As ReadyState = My.Component.PreTest.CommonTasks(Me.Resources)
-            If res.ReadyState <> ReadyState.EnuReadyState.ReadyForTest Then
+            If res.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return res
             End If
@@ -236,21 +236,21 @@ Friend Class AU3x8403
             res = My.Component.PreTest.GetDocument(Me.Resources, Me.document, Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Me.Paths)
             ' The document must be the working copy named by "File_DestinationName_1", not just
             ' any open document.
-            If res.ReadyState <> ReadyState.EnuReadyState.ReadyForTest Then
+            If res.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return res
             End If
 
             ' On perd pas de temps pour rien 
             res = My.Component.PreTest.IsDocumentActive(Me.Resources, Me.document)
-            If res.ReadyState <> ReadyState.EnuReadyState.ReadyForTest Then
+            If res.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return res
             End If
 
             ' On teste la fréquence si l'on a bien le bon menu 
             res = My.Component.PreTest.ViewIncorrect(Me.Resources)
-            If res.ReadyState <> ReadyState.EnuReadyState.ReadyForTest Then
+            If res.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return res
             End If
@@ -259,7 +259,7 @@ Friend Class AU3x8403
             res = My.Component.PreTest.BookmarkExists(Me.Resources, Me.document, {"e01"})
             ' The array holds the one bookmark name checked, "e01". Adding names here extends the
             ' check.
-            If res.ReadyState <> ReadyState.EnuReadyState.ReadyForTest Then
+            If res.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return res
             End If
@@ -293,14 +293,14 @@ Friend Class AU3x8403
         Try
             ' Ensemble des tâches post-test communes
             Dim res As ReadyState = My.Component.TestComplete.CommonTasks(Me.Resources)
-            If res.ReadyState <> ReadyState.EnuReadyState.ReadyForTest Then
+            If res.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' Only NotReadyForTest triggers closing the folder files. Other states are
                 ' returned without closing anything.
-                If res.ReadyState = ReadyState.EnuReadyState.NotReadyForTest Then
+                If res.ReadyState = ReadyState.EnuReadyState.Ko Then
                     ' Fermeture du ou des fichier(s) dans le dossier de travail
-                    Dim resClose As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.SourceFilePath(Me.Resources), Me.Resources)
+                    Dim resClose As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.SourceFolder(Me.Resources), Me.Resources)
                     ' A failed close replaces the original state in the result.
-                    If resClose.ReadyState <> ReadyState.EnuReadyState.ReadyForTest Then
+                    If resClose.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return resClose
                     End If
@@ -316,7 +316,7 @@ Friend Class AU3x8403
 
             ' Fermeture des fichiers n'étant pas sous E:\WORDAUTO 
             res = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If res.ReadyState <> ReadyState.EnuReadyState.ReadyForTest Then
+            If res.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return res
             End If
@@ -324,15 +324,15 @@ Friend Class AU3x8403
             ' Restauration des paramètres utilisateur
             My.Component.TestComplete.RestoreUserParameters(Me.userParameters)
             ' Fermeture du ou des fichiers dans le dossier de travail
-            res = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.SourceFilePath(Me.Resources), Me.Resources)
-            If res.ReadyState <> ReadyState.EnuReadyState.ReadyForTest Then
+            res = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.SourceFolder(Me.Resources), Me.Resources)
+            If res.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return res
             End If
 
             ' FinalTasks permettant de positionner la destination de sortie du module 
             res = My.Component.TestComplete.FinalTasks(Me.Resources)
-            If res.ReadyState <> ReadyState.EnuReadyState.ReadyForTest Then
+            If res.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return res
             End If

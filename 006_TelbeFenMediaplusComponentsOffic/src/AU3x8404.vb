@@ -9,7 +9,7 @@ Imports TelbeFen.Common.Identity
 Imports TelbeFen.Common.Exceptions
 Imports TelbeFen.Mediaplus.Components.Office.V2016.Word.My
 Imports TelbeFen.Mediaplus.Client.Plugin.Base
-Imports TelbeFen.Mediaplus.Components.Office.V2016.Word.My.Component
+Imports TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.My.Component
 Imports Microsoft.Office.Interop
 Imports TelbeFen.Mediaplus.Client.Plugin.Base.V1
 ''' <summary>
@@ -77,7 +77,7 @@ Friend Class AU3x8404
             Dim enuReadyState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.PreInit.IsValidApplication(Resources)
             ' A not-ready state goes back to the caller as it is, and the remaining
             ' preparation is skipped.
-            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return enuReadyState
             End If
@@ -189,7 +189,7 @@ Friend Class AU3x8404
 
             'Vérifications pretest
             Dim enuReadyState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks(Resources, False)
-            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return enuReadyState
             End If
@@ -201,21 +201,21 @@ Friend Class AU3x8404
             ' The path is built from the same destination name key as in Init, so it points at
             ' the copy that was opened there.
             enuReadyState = My.Component.PreTest.GetDocument(Resources, document, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return enuReadyState
             End If
 
             'Controler si le document est l'actif via la methode commune IsActiveDocument
             enuReadyState = My.Component.PreTest.IsDocumentActive(Resources, document)
-            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return enuReadyState
             End If
 
             'verifier que la vue est ok
             enuReadyState = My.Component.PreTest.ViewIncorrect(Resources)
-            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return enuReadyState
             End If
@@ -224,7 +224,7 @@ Friend Class AU3x8404
             enuReadyState = My.Component.PreTest.BookmarkExists(Resources, document, {"e01", "s01", "s02"})
             ' All three bookmarks must still be present in the learner's copy. If one is
             ' missing, this returns a not-ready state.
-            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return enuReadyState
             End If
@@ -233,7 +233,7 @@ Friend Class AU3x8404
             enuReadyState = My.Component.PreTest.IsNumberparagraphOK(Resources, document, documentManager)
             ' Compares against the count stored in InitComplete. The learner must not add or
             ' remove paragraphs.
-            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return enuReadyState
             End If
@@ -265,12 +265,12 @@ Friend Class AU3x8404
             ' files in the working folders. Any other non-ready state returns without closing
             ' anything.
             Dim enuReadyState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Resources, False)
-            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
-                If enuReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.NotReady Then
+            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If enuReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     'Fermer tous les fichiers des dossiers jalralor et avancé
                     Dim closeReadyState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
                     ' A failed close takes precedence over the original not-ready state.
-                    If closeReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                    If closeReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return closeReadyState
                     End If
@@ -291,7 +291,7 @@ Friend Class AU3x8404
             enuReadyState = My.Component.TestComplete.CloseOtherFiles(Resources)
             ' If other files cannot be closed, this returns before the user parameters are
             ' restored and before the folders are cleaned up.
-            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return enuReadyState
             End If
@@ -304,7 +304,7 @@ Friend Class AU3x8404
             enuReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
             ' These are the same working folder and the folder that PreInit emptied, so every
             ' file opened from them is closed before FinalTasks removes the folders.
-            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return enuReadyState
             End If
@@ -313,7 +313,7 @@ Friend Class AU3x8404
             'Suppression des dossiers dans EcoDev
             enuReadyState = My.Component.TestComplete.FinalTasks(Resources)
 
-            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return enuReadyState
             End If

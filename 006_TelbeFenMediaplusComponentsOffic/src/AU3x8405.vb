@@ -93,7 +93,7 @@ Friend Class AU3x8405
 			_ReadyState = My.Component.PreInit.IsValidApplication(MyBase.Resources)
 			' Any state other than READY returns at once. The process folder is then not
 			' emptied, user parameters are not saved, and the base PreInit is not called.
-			If _ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then
+			If _ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
 				Return _ReadyState
 			End If
@@ -237,7 +237,7 @@ Friend Class AU3x8405
 			_ReadyState = My.Component.PreTest.CommonTasks(MyBase.Resources, False)
 			' The checks run in a fixed order. The first state other than READY is returned,
 			' later checks are skipped, and the base PreTest is not called.
-			If _ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then
+			If _ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
 				Return _ReadyState
 			End If
@@ -247,27 +247,27 @@ Friend Class AU3x8405
 
 			' Ouvre l'application si elle était fermée
 			_ReadyState = My.Component.PreTest.GetDocument(Resources, document, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-			If _ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then
+			If _ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
 				Return _ReadyState
 			End If
 
 			' check if current document is the processed one
 			_ReadyState = My.Component.PreTest.IsDocumentActive(Resources, document)
-			If _ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then
+			If _ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
 				Return _ReadyState
 			End If
 
 			_ReadyState = My.Component.PreTest.ViewIncorrect(Resources)
-			If _ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then
+			If _ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
 				Return _ReadyState
 			End If
 
 			' Runs only after the document is confirmed active and the view check passed.
 			_ReadyState = My.Component.PreTest.BookmarkExists(Resources, document, bookmarks)
-			If _ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then
+			If _ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
 				Return _ReadyState
 			End If
@@ -304,13 +304,13 @@ Friend Class AU3x8405
 		Try
 			' generic checks tests complete
 			_ReadyState = My.Component.TestComplete.CommonTasks(MyBase.Resources, False)
-			If _ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then
+			If _ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				' On CLOSEALL_DOCUMENT, files in the working and process folders are closed
 				' before returning. If closing fails, its state is returned; otherwise the
 				' original state is. Parameters are not restored on this path.
-				If _ReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.CLOSEALL_DOCUMENT Then
+				If _ReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
 					_CloseReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Resources), Me.Paths(Resources, False), Resources)
-					If _CloseReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then
+					If _CloseReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 						Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
 						Return _CloseReadyState
 					End If
@@ -329,7 +329,7 @@ Friend Class AU3x8405
 			_ReadyState = My.Component.TestComplete.CloseOtherFiles(MyBase.Resources)
 			' A failure here returns before user parameters are restored and before the
 			' jalralor folders are closed.
-			If _ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then
+			If _ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
 				Return _ReadyState
 			End If
@@ -342,14 +342,14 @@ Friend Class AU3x8405
 			_ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Resources), Me.Paths(Resources, False), Resources)
 			' Runs after user parameters are restored, so a failure here still leaves the
 			' user's settings restored.
-			If _ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then
+			If _ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
 				Return _ReadyState
 			End If
 
 			' do final tasks
 			_ReadyState = My.Component.TestComplete.FinalTasks(Resources)
-			If _ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then
+			If _ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
 				Return _ReadyState
 			End If

@@ -89,7 +89,7 @@ Friend Class AU3x8406
             ' When the application is not ready, return before emptying the work folder so
             ' nothing on disk is touched.
             oReadyState = My.Component.PreInit.IsValidApplication(Resources)
-            If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
 
@@ -279,7 +279,7 @@ Friend Class AU3x8406
             ' The checks run in order, and the first state that is not Ready is returned as
             ' is, skipping every later check.
             oReadyState = My.Component.PreTest.CommonTasks(Resources, False)
-            If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
 
@@ -295,7 +295,7 @@ Friend Class AU3x8406
             ' The working path must be built the same way as in Init so the learner's copy is
             ' the file that gets checked.
             oReadyState = My.Component.PreTest.GetDocument(Resources, document, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
 
@@ -305,7 +305,7 @@ Friend Class AU3x8406
             ' The document must be active before ViewIncorrect runs, because that check is
             ' given only Resources, not the document.
             oReadyState = My.Component.PreTest.IsDocumentActive(Resources, document)
-            If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
 
@@ -315,7 +315,7 @@ Friend Class AU3x8406
             ' 1°) Vérifie la vue affichée (Normale obligatoirement) ---
             oReadyState = My.Component.PreTest.ViewIncorrect(Resources)
             ' Only a Normal view lets the step go on.
-            If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
 
@@ -327,7 +327,7 @@ Friend Class AU3x8406
             oReadyState = My.Component.PreTest.BookmarkExists(Resources, document, New String() {"e01"})
             ' The learner's document must still contain bookmark e01. If it is missing, the
             ' step stops here.
-            If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
 
@@ -373,14 +373,14 @@ Friend Class AU3x8406
 
             ' On a state other than Ready, every restore step below is skipped, including
             ' RestoreParamDocument and RestoreUserParameters.
-            If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' Only ToModify triggers closing the files in the work folders. If that
                 ' closing fails, its state is returned instead of ToModify.
-                If oReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.ToModify Then
+                If oReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
 
                     Dim oReadyStateTemp As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
-                    If oReadyStateTemp.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                    If oReadyStateTemp.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
 
@@ -414,7 +414,7 @@ Friend Class AU3x8406
             oReadyState = My.Component.TestComplete.CloseOtherFiles(Resources)
             ' A state other than Ready returns here, before RestoreUserParameters and before
             ' the work folder files are closed.
-            If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
 
@@ -433,7 +433,7 @@ Friend Class AU3x8406
 
             ' Reached only after the user parameters have been restored. A failure here skips
             ' FinalTasks.
-            If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
 
@@ -446,7 +446,7 @@ Friend Class AU3x8406
             '--------------------------------------------------
             oReadyState = My.Component.TestComplete.FinalTasks(Resources)
             ' FinalTasks runs last, after every file in the work folder has been closed.
-            If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
 

@@ -53,7 +53,7 @@ Partial Friend Class AU3x8408
       PreInit = My.Component.PreInit.IsValidApplication(Resources)
       ' This returns before the folder is emptied, so a refused application start leaves the
       ' folder untouched.
-      If PreInit.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If PreInit.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
         Return PreInit
       End If
@@ -176,7 +176,7 @@ Partial Friend Class AU3x8408
       ' Each check below returns the first state that is not Ready, and the later checks are
       ' skipped.
       PreTest = My.Component.PreTest.CommonTasks(Resources, False)
-      If PreTest.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If PreTest.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return PreTest
       End If
@@ -190,14 +190,14 @@ Partial Friend Class AU3x8408
                 Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), _
                 Paths)
 
-      If PreTest.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If PreTest.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return PreTest
       End If
 
       'On vérifie qu'il est actif
       PreTest = My.Component.PreTest.IsDocumentActive(Resources, document)
-      If PreTest.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If PreTest.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return PreTest
       End If
@@ -206,14 +206,14 @@ Partial Friend Class AU3x8408
       '* Le document doit être affiché dans le mode Lecture plein écran *
       '******************************************************************
       PreTest = My.Component.PreTest.ViewIncorrect(Resources)
-      If PreTest.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If PreTest.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return PreTest
       End If
 
       ' Vérifier la présence des signets 
       PreTest = My.Component.PreTest.BookmarkExists(Resources, document, {"e01"})
-      If PreTest.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If PreTest.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return PreTest
       End If
@@ -259,7 +259,7 @@ Partial Friend Class AU3x8408
         result.Score = 0
         result.Message = Resources.GetStringValue("Html_Response_SRF")
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
       End If
 
@@ -275,7 +275,7 @@ Partial Friend Class AU3x8408
         result.Score = 0
         result.Message = Resources.GetStringValue("Html_Response_B")
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
       End Try
 
       ' The theme must be read before the close below, because it belongs to oDoc. Slot 0 is the
@@ -289,7 +289,7 @@ Partial Friend Class AU3x8408
         result.Score = 0
         result.Message = Resources.GetStringValue("Html_Response_C")
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
       End If
 
       ' Either font set being wrong gives response D. Both operands are plain Booleans, so using
@@ -298,7 +298,7 @@ Partial Friend Class AU3x8408
         result.Score = 0
         result.Message = Resources.GetStringValue("Html_Response_D")
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
       End If
 
       'Tout est ok
@@ -322,7 +322,7 @@ Partial Friend Class AU3x8408
       oDoc = Nothing
     End Try
     TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Ok")
-    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
   End Function
 
@@ -331,14 +331,14 @@ Partial Friend Class AU3x8408
 
     Try
       TestComplete = My.Component.TestComplete.CommonTasks(Resources, False)
-      If TestComplete.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If TestComplete.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
         ' Only an Err state still tries to empty the working folders. Its own failure replaces
         ' the result, otherwise the original Err is returned. Other non-Ready states return with
         ' no cleanup or settings restore.
-        If TestComplete.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Err Then
+        If TestComplete.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
           Dim closeState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders( _
                          Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
-          If closeState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+          If closeState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Return closeState
           End If
@@ -353,7 +353,7 @@ Partial Friend Class AU3x8408
       'Fermer les documents ouverts lors de l'activité
       My.Component.TestComplete.CloseWorkingFile(Resources, 1)
       TestComplete = My.Component.TestComplete.CloseOtherFiles(Resources)
-      If TestComplete.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If TestComplete.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return TestComplete
       End If
@@ -365,14 +365,14 @@ Partial Friend Class AU3x8408
       'Effacer tous les fichiers du répertoire de la leçon
       TestComplete = My.Component.TestComplete.CloseAllFilesInJalralorFolders( _
       Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
-      If TestComplete.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If TestComplete.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return TestComplete
       End If
 
       'Tâches finales
       TestComplete = My.Component.TestComplete.FinalTasks(Resources)
-      If TestComplete.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If TestComplete.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return TestComplete
       End If

@@ -66,17 +66,17 @@ Friend Class AU3x8409
             Dim retVal As AssignedUnit.ReadyState
 
             retVal = My.Component.PreInit.IsValidApplication(Me.Resources)
-            If retVal.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If retVal.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return retVal
             End If
 
             ' The working folder is emptied only after the application check passes, and
             ' before the common tasks and the copy in Init.
-            My.Component.FileSystem.EmptyTheFolder(Paths.WorkingFolder(Me.Resources))
+            Client.Plugin.Base.Component.FileSystem.EmptyTheFolder(Paths.WorkingFolder(Me.Resources))
 
             retVal = My.Component.PreInit.CommonTasks(Me.Resources.ApplicationProcessName, Me.Resources, Nothing)
-            If retVal.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If retVal.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return retVal
             End If
@@ -105,20 +105,20 @@ Friend Class AU3x8409
 
         Try
 
-            Dim folderInfos As New Component.FolderInfos() With { _
+            Dim folderInfos As New Client.Plugin.Base.Component.FolderInfos() With { _
                                                     .SourceFolder = Paths.SourceFilePath, _
                                                     .DestinationFolder = Paths.WorkingFolder(Me.Resources) _
                                                      }
-            Dim fileInfos As New Component.FileInfos(Me.Resources.GetStringValue("File_SourceName_1"), Me.Resources.GetStringValue("File_DestinationName_1"))
+            Dim fileInfos As New Client.Plugin.Base.Component.FileInfos(Me.Resources.GetStringValue("File_SourceName_1"), Me.Resources.GetStringValue("File_DestinationName_1"))
             folderInfos.FileInfosList.Add(fileInfos)
 
-            My.Component.FileSystem.FileCopy(folderInfos)
+            Client.Plugin.Base.Component.FileSystem.FileCopy(folderInfos)
 
             ' This copy into the output folder adds no FileInfos, unlike the working-folder
             ' copy above.
-            My.Component.FileSystem.FileCopy(New Component.FolderInfos() With { _
+            Client.Plugin.Base.Component.FileSystem.FileCopy(New Client.Plugin.Base.Component.FolderInfos() With { _
                                                                 .SourceFolder = Paths.SourceFilePath, _
-                                                                .DestinationFolder = Paths.OutputFolder(Me.Resources) _
+                                                                .DestinationFolder = Paths.SourceFolder(Me.Resources) _
                                                                 })
 
             ' The path is built from the same File_DestinationName_1 value used for the copy
@@ -179,7 +179,7 @@ Friend Class AU3x8409
 
             retVal = My.Component.PreTest.CommonTasks(Me.Resources, False)
 
-            If retVal.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If retVal.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return retVal
             End If
@@ -209,15 +209,15 @@ Friend Class AU3x8409
 
             retVal = My.Component.TestComplete.CommonTasks(Me.Resources, False)
 
-            If retVal.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If retVal.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
-                If retVal.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Warning Then
+                If retVal.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
 
                     ' On a Warning, files still open in the working and output folders are
                     ' closed first. A failure there is returned in place of the Warning. Any
                     ' other non-success state returns straight away without this cleanup.
-                    Dim retValCloseFilesInJalralorFolder As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Me.Resources), Paths.OutputFolder(Me.Resources), Resources)
-                    If retValCloseFilesInJalralorFolder.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+                    Dim retValCloseFilesInJalralorFolder As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Me.Resources), Paths.SourceFolder(Me.Resources), Resources)
+                    If retValCloseFilesInJalralorFolder.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return retValCloseFilesInJalralorFolder
                     End If
@@ -238,7 +238,7 @@ Friend Class AU3x8409
             ' If other files cannot be closed, the method returns here and
             ' RestoreUserParameters below is not reached.
             retVal = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If retVal.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If retVal.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return retVal
             End If
@@ -247,14 +247,14 @@ Friend Class AU3x8409
             ' returned early or threw before saving.
             My.Component.TestComplete.RestoreUserParameters(userParameters)
 
-            retVal = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.OutputFolder(Resources), Resources)
-            If retVal.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            retVal = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFolder(Resources), Resources)
+            If retVal.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return retVal
             End If
 
             retVal = My.Component.TestComplete.FinalTasks(Me.Resources)
-            If retVal.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If retVal.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return retVal
             End If

@@ -81,13 +81,13 @@ Friend Class AU3x8410
 			' If the application check does not report ready, PreInit returns before the save
 			' folder or the recent-file history is touched.
 			objtemReadyState = My.Component.PreInit.IsValidApplication(Me.Resources)
-			If objtemReadyState.ReadyState <> ReadyState.EnuReadyState.enuReady Then
+			If objtemReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
 				Return objtemReadyState
 			End If
 
 			'	Fichers importés puis enregistré sous Jalralor
-			FileSystem.EmptyTheFolder(Paths.FolderSave(Me.Resources, False))
+			FileSystem.EmptyTheFolder(Paths.SourceFolder(Me.Resources, False))
 
 			' The recent files and templates are cleaned by File_DestinationName_1, the same
 			' name Init gives the copy in the save folder.
@@ -151,7 +151,7 @@ Friend Class AU3x8410
 			Dim fci_Files_Save As FolderInfos
 
 			fci_Files_Save = New FolderInfos With {.SourceFolder = Me.Paths.SourceFilePath,
-			                                       .DestinationFolder = Me.Paths.FolderSave(Me.Resources, False)}
+			                                       .DestinationFolder = Me.Paths.SourceFolder(Me.Resources, False)}
 
 
 			' File_SourceName_1 is copied into the save folder under File_DestinationName_1.
@@ -237,7 +237,7 @@ Friend Class AU3x8410
 			' If the common checks are not ready, Word is not activated and that state is
 			' returned.
 			objReadyState = My.Component.PreTest.CommonTasks(Me.Resources, False)
-			If objReadyState.ReadyState <> ReadyState.EnuReadyState.enuReady Then
+			If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
 				Return objReadyState
 			End If
@@ -275,20 +275,20 @@ Friend Class AU3x8410
 		Try
 
 			objReadyState = My.Component.TestComplete.CommonTasks(Me.Resources, False)
-			If objReadyState.ReadyState <> ReadyState.EnuReadyState.enuReady Then
+			If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				' When the state is enuIsModified, the files in both folders are closed first.
 				' If that close is not ready, its state replaces the original one. In this
 				' path the saved settings are not restored.
-				If objReadyState.ReadyState = ReadyState.EnuReadyState.enuIsModified Then
+				If objReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
 
 					'Fermer tous les fichiers classeur i 01 01.doc dans le dossier de travail et trouvé dans le
 					' dossiers de travail "Jalralor_Attente et dans Jalralor_Enregistrer sous Jalralor
 					Dim objCloseReadyState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(
 					    Me.Paths.WorkingFolder(Me.Resources),
-					    Me.Paths.FolderSave(Me.Resources, False),
+					    Me.Paths.SourceFolder(Me.Resources, False),
 					    Me.Resources)
 
-					If objCloseReadyState.ReadyState <> ReadyState.EnuReadyState.enuReady Then
+					If objCloseReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
 						TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
 						Return objCloseReadyState
 					End If
@@ -313,7 +313,7 @@ Friend Class AU3x8410
 			' settings stay as the exercise left them.
 			objReadyState = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
 
-			If objReadyState.ReadyState <> ReadyState.EnuReadyState.enuReady Then
+			If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
 				Return objReadyState
 			End If
@@ -324,10 +324,10 @@ Friend Class AU3x8410
 			' the working and save folders.
 			objReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(
 			    Me.Paths.WorkingFolder(Me.Resources),
-			    Me.Paths.FolderSave(Me.Resources, False),
+			    Me.Paths.SourceFolder(Me.Resources, False),
 			    Me.Resources)
 
-			If objReadyState.ReadyState <> ReadyState.EnuReadyState.enuReady Then
+			If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
 				Return objReadyState
 			End If
@@ -336,7 +336,7 @@ Friend Class AU3x8410
 			' Message final pour le biologiste.
 			objReadyState = My.Component.TestComplete.FinalTasks(Resources)
 			' MyBase.TestComplete runs only when FinalTasks reports ready.
-			If objReadyState.ReadyState <> ReadyState.EnuReadyState.enuReady Then
+			If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
 				Return objReadyState
 			End If

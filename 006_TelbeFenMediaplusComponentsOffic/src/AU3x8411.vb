@@ -97,7 +97,7 @@ Friend Class AU3x8411
             Dim shpState As AssignedUnit.ReadyState = My.Component.PreInit.IsValidApplication(Resources)
             ' An early return here skips emptying the folder and saving user parameters, so
             ' nothing is deleted or recorded for a rejected application.
-            If shpState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyToInit Then
+            If shpState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return shpState
             End If
@@ -158,7 +158,7 @@ Friend Class AU3x8411
             ' the Coremedia folder.
             shpFolderInfos = New FolderInfos With {
                                                 .SourceFolder = Me.Paths.SourceFilePath,
-                                                .DestinationFolder = Me.Paths.Coremedia(Resources, False)}
+                                                .DestinationFolder = Me.Paths.SourceFolder(Resources, False)}
             shpFileInfos2 = New FileInfos( _
                                                 Resources.GetStringValue("File_SourceName_1"), _
                                                 Resources.GetStringValue("File_DestinationName_1"))
@@ -235,7 +235,7 @@ Friend Class AU3x8411
             'Tache CommonTasks PreTest
             Dim shpState As AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks(Resources, False)
             ' ReadyToInit is the value meaning "continue" in every phase, including this one.
-            If shpState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyToInit Then
+            If shpState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return shpState
             End If
@@ -269,19 +269,19 @@ Friend Class AU3x8411
             'Tache CommonTasks du TestComplete
             Dim shpState As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Resources, False)
 
-            If shpState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyToInit Then
+            If shpState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' In the Init state, files in the working and Coremedia folders are closed
                 ' before returning. If that close fails, its state is returned instead of
                 ' shpState. Any other non-ready state is returned without closing anything.
-                If shpState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Init Then
+                If shpState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                     Dim shpCloseState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders( _
                         Me.Paths.WorkingFolder(Resources), _
-                        Me.Paths.Coremedia(Resources, False), _
+                        Me.Paths.SourceFolder(Resources, False), _
                         Resources _
                     )
 
-                    If shpCloseState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyToInit Then
+                    If shpCloseState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return shpCloseState
                     End If
@@ -305,7 +305,7 @@ Friend Class AU3x8411
             ' still open. Then working, new and other files are closed, user parameters are
             ' restored, and the application quits.
             shpState = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If shpState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyToInit Then
+            If shpState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 ' Returning here leaves the user parameters unrestored and the application
                 ' running.
@@ -322,11 +322,11 @@ Friend Class AU3x8411
             ' Init-state branch above.
             shpState = My.Component.TestComplete.CloseAllFilesInJalralorFolders( _
                 Me.Paths.WorkingFolder(Resources), _
-                Me.Paths.Coremedia(Resources, False), _
+                Me.Paths.SourceFolder(Resources, False), _
                 Resources _
             )
 
-            If shpState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyToInit Then
+            If shpState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return shpState
             End If
@@ -334,7 +334,7 @@ Friend Class AU3x8411
             'Tache finale pour l'état d'initialisation TESTCOMPLETE
             shpState = My.Component.TestComplete.FinalTasks(Resources)
             ' Final tasks run only when every earlier step returned ReadyToInit.
-            If shpState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyToInit Then
+            If shpState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return shpState
             End If

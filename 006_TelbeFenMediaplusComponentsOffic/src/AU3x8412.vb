@@ -51,7 +51,7 @@ Friend Class AU3x8412
             Dim RN_Module_enuTypeDeModule As String
 
             Reponse = My.Component.PreInit.IsValidApplication(Me.Resources)
-            If Reponse.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.State_Ready Then
+            If Reponse.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return Reponse
             End If
@@ -193,7 +193,7 @@ Friend Class AU3x8412
             ' are skipped. The order is: common tasks, application, document, active document,
             ' view, bookmark.
             Reponse = My.Component.PreTest.CommonTasks(Me.Resources, False)
-            If Reponse.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.State_Ready Then
+            If Reponse.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return Reponse
             End If
@@ -202,26 +202,26 @@ Friend Class AU3x8412
 
             ' This receives both the stored document and its expected path.
             Reponse = My.Component.PreTest.GetDocument(Me.Resources, Me.document, Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_3")), Me.Paths)
-            If Reponse.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.State_Ready Then
+            If Reponse.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return Reponse
             End If
 
             Reponse = My.Component.PreTest.IsDocumentActive(Me.Resources, Me.document)
-            If Reponse.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.State_Ready Then
+            If Reponse.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return Reponse
             End If
 
             Reponse = My.Component.PreTest.ViewIncorrect(Me.Resources)
-            If Reponse.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.State_Ready Then
+            If Reponse.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return Reponse
             End If
 
             ' The exercise needs the bookmark named e01 in the document.
             Reponse = My.Component.PreTest.BookmarkExists(Me.Resources, Me.document, New String() {"e01"})
-            If Reponse.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.State_Ready Then
+            If Reponse.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return Reponse
             End If
@@ -251,15 +251,15 @@ Friend Class AU3x8412
             Dim Reponse As Client.Plugin.Base.AssignedUnit.ReadyState
 
             Reponse = My.Component.TestComplete.CommonTasks(Me.Resources, False)
-            If Reponse.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.State_Ready Then
+            If Reponse.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On State_Init_ToBeDone, files open in the working folder and the initial-view
                 ' folder are closed before that state is returned. Any other not-ready state
                 ' returns without closing anything.
-                If Reponse.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.State_Init_ToBeDone Then
+                If Reponse.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim Reponse1 As Client.Plugin.Base.AssignedUnit.ReadyState
                     'Fermeture des fichiers ouverts
                     Reponse1 = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths(Me.Resources, False), Me.Resources)
-                    If Reponse1.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.State_Ready Then
+                    If Reponse1.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return Reponse1
                     End If
@@ -279,7 +279,7 @@ Friend Class AU3x8412
             ' fermeture fichier sources 
             Reponse = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
 
-            If Reponse.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.State_Ready Then
+            If Reponse.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return Reponse
             End If
@@ -290,7 +290,7 @@ Friend Class AU3x8412
 
             'Fermeture des fichiers ouverts
             Reponse = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths(Me.Resources, False), Me.Resources)
-            If Reponse.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.State_Ready Then
+            If Reponse.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return Reponse
             End If
@@ -298,7 +298,7 @@ Friend Class AU3x8412
             'Tache de fin
             '***************************
             Reponse = My.Component.TestComplete.FinalTasks(Me.Resources)
-            If Reponse.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.State_Ready Then
+            If Reponse.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return Reponse
             End If

@@ -56,7 +56,7 @@ Friend Class AU3x8501
             ' If the application check does not finish, the method returns before the folder is
             ' emptied and before userParameters is set.
             readStateTemp = My.Component.PreInit.IsValidApplication(Resources)
-            If readStateTemp.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Finish Then
+            If readStateTemp.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return readStateTemp
             End If
@@ -148,31 +148,31 @@ Friend Class AU3x8501
             ' The checks run in this order. The first state that is not Finish is returned
             ' unchanged, and the later checks and MyBase.PreTest are skipped.
             readStateTemp = My.Component.PreTest.CommonTasks(Resources, False)
-            If readStateTemp.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Finish Then
+            If readStateTemp.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readStateTemp
             End If
             ' Word is activated before the document checks run.
             My.Component.ApplicationManager.Activate()
             readStateTemp = My.Component.PreTest.GetDocument(Resources, document, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If readStateTemp.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Finish Then
+            If readStateTemp.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readStateTemp
             End If
             readStateTemp = My.Component.PreTest.IsDocumentActive(Resources, document)
-            If readStateTemp.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Finish Then
+            If readStateTemp.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readStateTemp
             End If
             readStateTemp = My.Component.PreTest.ViewIncorrect(Resources)
-            If readStateTemp.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Finish Then
+            If readStateTemp.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readStateTemp
             End If
             ' The exercise needs the bookmark "e01". If it is missing, the check's state is
             ' returned.
             readStateTemp = My.Component.PreTest.BookmarkExists(Resources, document, New String() {"e01"})
-            If readStateTemp.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Finish Then
+            If readStateTemp.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readStateTemp
             End If
@@ -197,13 +197,13 @@ Friend Class AU3x8501
         Try
             Dim readyStateTemp As AssignedUnit.ReadyState
             readyStateTemp = My.Component.TestComplete.CommonTasks(Resources, False)
-            If readyStateTemp.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Finish Then
+            If readyStateTemp.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Files are closed only when the state is Cancel. Any other state that is not
                 ' Finish returns without closing them. If the closing itself does not finish, its
                 ' state is returned in place of Cancel.
-                If readyStateTemp.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Cancel Then
-                    Dim readyStateTemp2 = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.DestinationFilePath(Resources), Resources)
-                    If readyStateTemp2.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Finish Then
+                If readyStateTemp.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                    Dim readyStateTemp2 = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFolder(Resources), Resources)
+                    If readyStateTemp2.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return readyStateTemp2
                     End If
@@ -216,20 +216,20 @@ Friend Class AU3x8501
             My.Component.TestComplete.RestoreParamDocument(userParameters)
             My.Component.TestComplete.CloseWorkingFile(Resources)
             readyStateTemp = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If readyStateTemp.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Finish Then
+            If readyStateTemp.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return readyStateTemp
             End If
             My.Component.TestComplete.RestoreUserParameters(userParameters)
             ' Closing the files in the folders comes after the restores. If it does not finish,
             ' FinalTasks and MyBase.TestComplete are not reached.
-            readyStateTemp = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.DestinationFilePath(Resources), Resources)
-            If readyStateTemp.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Finish Then
+            readyStateTemp = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFolder(Resources), Resources)
+            If readyStateTemp.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return readyStateTemp
             End If
             readyStateTemp = My.Component.TestComplete.FinalTasks(Resources)
-            If readyStateTemp.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Finish Then
+            If readyStateTemp.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return readyStateTemp
             End If

@@ -27,7 +27,7 @@ Partial Friend Class AU3x8503
 
     'Declaration Variables
     Private userParameters As AssignedUnits.Tools.UserParameters
-    Private document As word.Document = Nothing
+    Private document As Microsoft.Office.Interop.Word.Document = Nothing
 
 
     'Declaration Accesseurs
@@ -415,7 +415,7 @@ Partial Friend Class AU3x8503
 
 #End Region
 
-    Private Function isTableOK503(ByVal resourceManager As TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager, ByVal document As word.Document) As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
+    Private Function isTableOK503(ByVal resourceManager As TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager, ByVal document As Microsoft.Office.Interop.Word.Document) As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
         Dim returnContent As New TelbeFen.Mediaplus.Client.Plugin.Base.V1.Forms.MessageBoxContent
 
         TraceHelp.DebutTrace(Me.GetType.ToString, "isTableOK503")
@@ -425,8 +425,8 @@ Partial Friend Class AU3x8503
             ' same dialog.
             returnContent.Message = resourceManager.GetStringValue("General_Message_D")
             returnContent.Title = resourceManager.GetStringValue("MessageBox_Title_Warning")
-            returnContent.Buttons = Windows.Forms.MessageBoxButtons.OK
-            returnContent.Icon = Windows.Forms.MessageBoxIcon.Warning
+            returnContent.Buttons = System.Windows.Forms.MessageBoxButtons.OK
+            returnContent.Icon = System.Windows.Forms.MessageBoxIcon.Warning
 
             'We test if there is only one table
             If document.Tables.Count <> 1 Then
@@ -449,7 +449,7 @@ Partial Friend Class AU3x8503
                     ' merged or split. The inner catch turns that throw into the same retry
                     ' warning instead of a phase error. The bound 4 matches the column count
                     ' checked above.
-                    Dim colTemp As word.Column = document.Tables.Item(1).Columns.Item(intTemp)
+                    Dim colTemp As Microsoft.Office.Interop.Word.Column = document.Tables.Item(1).Columns.Item(intTemp)
                 Next
 
             Catch ex As Exception

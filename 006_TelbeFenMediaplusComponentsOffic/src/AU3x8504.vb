@@ -62,7 +62,7 @@ Friend Class AU3x8504
 #Region "PreInit"
 
     Public Overrides Function PreInit() As Client.Plugin.Base.AssignedUnit.ReadyState
-        DebutTrace(Me.GetType.ToString(), "PreInit")
+        TraceHelp.DebutTrace(Me.GetType.ToString(), "PreInit")
         Try
 
             'Effectuer différentes opérations communes relatives à l'action PreInit.
@@ -71,7 +71,7 @@ Friend Class AU3x8504
             ' A non-Ok state returns before the folder is emptied and before the settings are
             ' saved, so userParameters stays Nothing.
             If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                FinTrace(Me.GetType.ToString, "PreInit")
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return readyState
             End If
 
@@ -90,7 +90,7 @@ Friend Class AU3x8504
         Catch webException As WindowsApplicationException
             ' A WindowsApplicationException is rethrown unchanged, so the error number set
             ' where it was raised is kept.
-            FinTrace(Me.GetType.ToString, "PreInit")
+            TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
             Throw
         Catch ex As Exception
             ' Any other exception is wrapped with this class's PreInit number, and the
@@ -98,10 +98,10 @@ Friend Class AU3x8504
             Dim webException As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString(), ex)
             webException.ErrorNumber = enuExceptionNumber.AU3x8504_PreInit_Error
             Trace.TraceError("Error : " & webException.ToString())
-            FinTrace(Me.GetType.ToString, "PreInit")
+            TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
             Throw webException
         End Try
-        FinTrace(Me.GetType.ToString, "PreInit")
+        TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
         ' The base result is returned only when every step above succeeded without an early
         ' return.
         Return MyBase.PreInit()
@@ -112,7 +112,7 @@ Friend Class AU3x8504
 #Region "Init"
 
     Public Overrides Function Init() As Client.Plugin.Base.AssignedUnit.ReadyState
-        DebutTrace(Me.GetType.ToString(), "Init")
+        TraceHelp.DebutTrace(Me.GetType.ToString(), "Init")
         Dim fileInfos As Client.Plugin.Base.Component.FileInfos
         Try
             'Copier les ressources du projet dans un répertoire temporaire utilisateur.
@@ -150,19 +150,19 @@ Friend Class AU3x8504
             My.Component.Init.FinalTasks(Me.Resources, Paths)
 
         Catch webException As WindowsApplicationException
-            FinTrace(Me.GetType.ToString, "Init")
+            TraceHelp.FinTrace(Me.GetType.ToString, "Init")
             Throw
         Catch ex As Exception
             Dim webException As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString(), ex)
             webException.ErrorNumber = enuExceptionNumber.AU3x8504_Init_Error
             Trace.TraceError("Error : " & webException.ToString())
-            FinTrace(Me.GetType.ToString, "Init")
+            TraceHelp.FinTrace(Me.GetType.ToString, "Init")
             Throw webException
         Finally
             ' The Finally runs on both the success and the error path.
             fileInfos = Nothing
         End Try
-        FinTrace(Me.GetType.ToString, "Init")
+        TraceHelp.FinTrace(Me.GetType.ToString, "Init")
         Return MyBase.Init()
     End Function
 
@@ -171,20 +171,20 @@ Friend Class AU3x8504
 #Region "InitComplete"
 
     Public Overrides Function InitComplete() As Client.Plugin.Base.AssignedUnit.ReadyState
-        DebutTrace(Me.GetType.ToString(), "InitComplete")
+        TraceHelp.DebutTrace(Me.GetType.ToString(), "InitComplete")
 
         Try
         Catch webException As WindowsApplicationException
-            FinTrace(Me.GetType.ToString, "InitComplete")
+            TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
             Throw
         Catch ex As Exception
             Dim webException As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString(), ex)
             webException.ErrorNumber = enuExceptionNumber.AU3x8504_InitComplete_Error
             Trace.TraceError("Error : " & webException.ToString())
-            FinTrace(Me.GetType.ToString, "InitComplete")
+            TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
             Throw webException
         End Try
-        FinTrace(Me.GetType.ToString, "InitComplete")
+        TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
         Return MyBase.InitComplete()
     End Function
 
@@ -193,7 +193,7 @@ Friend Class AU3x8504
 #Region "PreTest"
 
     Public Overrides Function PreTest() As Client.Plugin.Base.AssignedUnit.ReadyState
-        DebutTrace(Me.GetType.ToString(), "PreTest")
+        TraceHelp.DebutTrace(Me.GetType.ToString(), "PreTest")
         Try
             'Effectuer différentes opérations communes relatives à l'action PreTest.
             '----------------------------------------------------------------------
@@ -201,7 +201,7 @@ Friend Class AU3x8504
             ' Each check returns the first non-Ok state, so the order of the checks decides
             ' which message the user sees.
             If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                FinTrace(Me.GetType.ToString, "PreTest")
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
 
@@ -213,7 +213,7 @@ Friend Class AU3x8504
             '----------------------------
             readyState = My.Component.PreTest.GetDocument(Me.Resources, document, Paths.WorkingFile(Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Paths)
             If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                FinTrace(Me.GetType.ToString, "PreTest")
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
 
@@ -221,7 +221,7 @@ Friend Class AU3x8504
             '---------------------------------------------------------------
             readyState = My.Component.PreTest.IsDocumentActive(Me.Resources, document)
             If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                FinTrace(Me.GetType.ToString, "PreTest")
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
 
@@ -229,7 +229,7 @@ Friend Class AU3x8504
             '------------------------------------
             readyState = My.Component.PreTest.ViewIncorrect(Me.Resources)
             If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                FinTrace(Me.GetType.ToString, "PreTest")
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
 
@@ -237,7 +237,7 @@ Friend Class AU3x8504
             '---------------------------------------------------
             readyState = My.Component.PreTest.BookmarkExists(Me.Resources, document, New String() {"e01", "s01"})
             If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                FinTrace(Me.GetType.ToString, "PreTest")
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
 
@@ -246,22 +246,22 @@ Friend Class AU3x8504
             readyState = Me.isTableOk504(Me.Resources, document)
 
             If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                FinTrace(Me.GetType.ToString, "PreTest")
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
 
 
         Catch webException As WindowsApplicationException
-            FinTrace(Me.GetType.ToString, "PreTest")
+            TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw
         Catch ex As Exception
             Dim webException As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString(), ex)
             webException.ErrorNumber = enuExceptionNumber.AU3x8504_PreTest_Error
             Trace.TraceError("Error : " & webException.ToString())
-            FinTrace(Me.GetType.ToString, "PreTest")
+            TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw webException
         End Try
-        FinTrace(Me.GetType.ToString, "PreTest")
+        TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return MyBase.PreTest()
     End Function
 
@@ -270,7 +270,7 @@ Friend Class AU3x8504
 #Region "Test"
 
     Public Overrides Function Test(ByRef result As Client.Plugin.Interfaces.AssignedUnit.Result) As Client.Plugin.Base.AssignedUnit.ReadyState
-        DebutTrace(Me.GetType.ToString(), "Test")
+        TraceHelp.DebutTrace(Me.GetType.ToString(), "Test")
         ' A fresh result replaces whatever the caller passed in. On an exception the caller
         ' keeps this new, unscored object.
         result = New Client.Plugin.Interfaces.AssignedUnit.Result
@@ -282,7 +282,7 @@ Friend Class AU3x8504
                 ' "#1" is replaced by the actual column count. If the user left 4 columns, the
                 ' message shows 4.
                 result.Message = Me.Resources.GetStringValue("Html_Response_SRF").Replace("#1", document.Tables(1).Range.Columns.Count.ToString)
-                FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
+                TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
                 ' A failed check still returns Ok. The outcome is carried by Score and
                 ' Message, not by the ready state.
                 Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
@@ -293,7 +293,7 @@ Friend Class AU3x8504
             If Not isColumn4Deleted(document) Then
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_A")
-                FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
+                TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
                 Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
@@ -303,13 +303,13 @@ Friend Class AU3x8504
             result.Message = Me.Resources.HtmlWellDone
 
         Catch webException As WindowsApplicationException
-            FinTrace(Me.GetType.ToString, "Test")
+            TraceHelp.FinTrace(Me.GetType.ToString, "Test")
             Throw
         Catch ex As Exception
             Dim webException As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString(), ex)
             webException.ErrorNumber = enuExceptionNumber.AU3x8504_Test_Error
             Trace.TraceError("Error : " & webException.ToString())
-            FinTrace(Me.GetType.ToString, "Test")
+            TraceHelp.FinTrace(Me.GetType.ToString, "Test")
             Throw webException
         Finally
             ' The Finally clears the document on every path, including the score-0 returns and
@@ -318,7 +318,7 @@ Friend Class AU3x8504
             document = Nothing
         End Try
 
-        FinTrace(Me.GetType.ToString, "Test", "Ok")
+        TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
         Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
@@ -327,7 +327,7 @@ Friend Class AU3x8504
 #Region "TestComplete."
 
     Public Overrides Function TestComplete() As Client.Plugin.Base.AssignedUnit.ReadyState
-        DebutTrace(Me.GetType.ToString(), "TestComplete")
+        TraceHelp.DebutTrace(Me.GetType.ToString(), "TestComplete")
         Try
             'Effectuer différentes opérations communes relatives à l'action TestComplete.
             '---------------------------------------------------------------------------
@@ -335,18 +335,18 @@ Friend Class AU3x8504
             If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only a Failed state closes the files in the working folders before
                 ' returning. Any other non-Ok state returns with files left open.
-                If readyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Failed Then
+                If readyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     'Fermer tous les fichiers dans les dossiers Utilisateur et Jalralor.
                     '--------------------------------------------------------------
                     Dim readyState2 As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(MyBase.Resources), Me.Paths(Me.Resources, False), Me.Resources)
                     ' A failure while closing files takes precedence over the original Failed
                     ' state.
                     If readyState2.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                        FinTrace(Me.GetType.ToString, "TestComplete")
+                        TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return readyState2
                     End If
                 End If
-                FinTrace(Me.GetType.ToString, "TestComplete")
+                TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return readyState
             End If
 
@@ -362,7 +362,7 @@ Friend Class AU3x8504
             '-----------------------------------
             readyState = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
             If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                FinTrace(Me.GetType.ToString, "TestComplete")
+                TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return readyState
             End If
 
@@ -374,7 +374,7 @@ Friend Class AU3x8504
             '----------------------------------------
             readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(MyBase.Resources), Me.Paths(Me.Resources, False), Me.Resources)
             If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                FinTrace(Me.GetType.ToString, "TestComplete")
+                TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return readyState
             End If
 
@@ -382,21 +382,21 @@ Friend Class AU3x8504
             '---------------------------------------------------------------------------
             readyState = My.Component.TestComplete.FinalTasks(Me.Resources)
             If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                FinTrace(Me.GetType.ToString, "TestComplete")
+                TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return readyState
             End If
 
         Catch webException As WindowsApplicationException
-            FinTrace(Me.GetType.ToString, "TestComplete")
+            TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw
         Catch ex As Exception
             Dim webException As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString(), ex)
             webException.ErrorNumber = enuExceptionNumber.AU3x8504_TestComplete_Error
             Trace.TraceError("Error : " & webException.ToString())
-            FinTrace(Me.GetType.ToString, "TestComplete")
+            TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw webException
         End Try
-        FinTrace(Me.GetType.ToString, "TestComplete")
+        TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete()
     End Function
 
@@ -407,7 +407,7 @@ Friend Class AU3x8504
     Private Function isTableOk504(ByVal resources As Client.Plugin.Base.V1.ResourceManager, ByVal document As Microsoft.Office.Interop.Word.Document) As Client.Plugin.Base.AssignedUnit.ReadyState
         Dim messageBoxContent As New Client.Plugin.Base.V1.Forms.MessageBoxContent
 
-        DebutTrace(Me.GetType.ToString(), "isTableOk504")
+        TraceHelp.DebutTrace(Me.GetType.ToString(), "isTableOk504")
 
         Try
 
@@ -423,14 +423,14 @@ Friend Class AU3x8504
             If document.Tables.Count <> 1 Then
                 ' ShowDialogAndStartAgain shows the warning and leaves the attempt unscored,
                 ' not failed.
-                FinTrace(Me.GetType.ToString(), "isTableOk504", "ShowDialogAndStartAgain")
+                TraceHelp.FinTrace(Me.GetType.ToString(), "isTableOk504", "ShowDialogAndStartAgain")
                 Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, messageBoxContent)
             End If
             'Vérifier que le nombre de lignes est de 3 et que toutes les lignes ont le même nombre de cellules.
             '--------------------------------------------------------------------------------------------------
 
             If (document.Tables(1).Rows.Count <> 3) Or (document.Tables(1).Range.Cells.Count <> document.Tables(1).Columns.Count * document.Tables(1).Rows.Count) Then
-                FinTrace(Me.GetType.ToString(), "isTableOk504", "ShowDialogAndStartAgain")
+                TraceHelp.FinTrace(Me.GetType.ToString(), "isTableOk504", "ShowDialogAndStartAgain")
                 Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, messageBoxContent)
             End If
 
@@ -448,17 +448,17 @@ Friend Class AU3x8504
                 Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, messageBoxContent)
             End Try
 
-            FinTrace(Me.GetType.ToString(), "isTableOk504", "Ok")
+            TraceHelp.FinTrace(Me.GetType.ToString(), "isTableOk504", "Ok")
             Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
         Catch webException As WindowsApplicationException
-            FinTrace(Me.GetType.ToString(), "isTableOk504")
+            TraceHelp.FinTrace(Me.GetType.ToString(), "isTableOk504")
             Throw
         Catch ex As Exception
             Dim webException As New WindowsApplicationException("Une erreur est survenue durant la vérification de la fonction isTableOk504 du point : " & Me.GetType.ToString(), ex)
             webException.ErrorNumber = enuExceptionNumber.AU3x8504_isTableOk504_Error
             Trace.TraceError("Error : " & webException.ToString())
-            FinTrace(Me.GetType.ToString(), "isTableOk504")
+            TraceHelp.FinTrace(Me.GetType.ToString(), "isTableOk504")
             Throw webException
         Finally
 
@@ -468,27 +468,27 @@ Friend Class AU3x8504
 
     'Spécifique à cette assigned Unit.
     Private Function isColumn4Deleted(ByVal document As Microsoft.Office.Interop.Word.Document) As Boolean
-        DebutTrace(Me.GetType.ToString(), "isColumn4Deleted")
+        TraceHelp.DebutTrace(Me.GetType.ToString(), "isColumn4Deleted")
 
         Try
             ' Or is not short-circuiting, so all three Exists calls always run. Any single
             ' missing bookmark returns False.
             If Not document.Bookmarks.Exists("s02") Or Not document.Bookmarks.Exists("s03") Or _
                 Not document.Bookmarks.Exists("s04") Then
-                FinTrace(Me.GetType.ToString(), "ColumnDeletedOK", "False")
+                TraceHelp.FinTrace(Me.GetType.ToString(), "ColumnDeletedOK", "False")
                 Return False
             End If
-            FinTrace(Me.GetType.ToString(), "isColumn4Deleted", "True")
+            TraceHelp.FinTrace(Me.GetType.ToString(), "isColumn4Deleted", "True")
             Return True
 
         Catch webException As WindowsApplicationException
-            FinTrace(Me.GetType.ToString(), "isColumn4Deleted")
+            TraceHelp.FinTrace(Me.GetType.ToString(), "isColumn4Deleted")
             Throw
         Catch ex As Exception
             Dim webException As New WindowsApplicationException("Une erreur est survenue durant la vérification de la fonction ColumnDeletedOK du point : " & Me.GetType.ToString(), ex)
             webException.ErrorNumber = enuExceptionNumber.AU3x8504_isColumn4Deleted_Error
             Trace.TraceError("Error : " & webException.ToString())
-            FinTrace(Me.GetType.ToString(), "isColumn4Deleted")
+            TraceHelp.FinTrace(Me.GetType.ToString(), "isColumn4Deleted")
             Throw webException
         End Try
 

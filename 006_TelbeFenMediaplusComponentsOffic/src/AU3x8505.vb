@@ -58,13 +58,13 @@ Friend Class AU3x8505
             ' On an early return, the folder is not emptied and userParameters is never captured.
             ' TestComplete later restores that field.
             Dim state As AssignedUnit.ReadyState = My.Component.PreInit.IsValidApplication(Me.Resources)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return state
             End If
             ' The working folder is emptied before Init copies into it, so files left from an
             ' earlier run are gone.
-            Component.FileSystem.EmptyTheFolder(Me.Paths(Me.Resources))
+            Client.Plugin.Base.Component.FileSystem.EmptyTheFolder(Me.Paths(Me.Resources))
             Dim strApplicationProcessName As String = Me.Resources.ApplicationProcessName
             My.Component.PreInit.CommonTasks(strApplicationProcessName, Me.Resources)
 
@@ -93,8 +93,8 @@ Friend Class AU3x8505
         TraceHelp.DebutTrace(Me.GetType.ToString, "Init")
         Try
             '--------- réalisation des copies des fichiers necessaires au controle ----------------------------------------------------------------
-            Dim folderInfoProperties As New Component.FolderInfos
-            Dim fileInfoProperties As Component.FileInfos
+            Dim folderInfoProperties As New Client.Plugin.Base.Component.FolderInfos
+            Dim fileInfoProperties As Client.Plugin.Base.Component.FileInfos
 
             'preparer les parametres de la fonction de copie de fichiers
             folderInfoProperties.SourceFolder = Paths.SourceFilePath
@@ -102,11 +102,11 @@ Friend Class AU3x8505
 
             ' The destination name key is also used at 101 and 150 to locate the working file, so
             ' all three must use the same key.
-            fileInfoProperties = New Component.FileInfos(Me.Resources.GetStringValue("File_SourceName_1"), Me.Resources.GetStringValue("File_DestinationName_1"))
+            fileInfoProperties = New Client.Plugin.Base.Component.FileInfos(Me.Resources.GetStringValue("File_SourceName_1"), Me.Resources.GetStringValue("File_DestinationName_1"))
             folderInfoProperties.FileInfosList.Add(fileInfoProperties)
 
             '----------- appel de la fonction de copie de fichiers
-            Component.FileSystem.FileCopy(folderInfoProperties)
+            Client.Plugin.Base.Component.FileSystem.FileCopy(folderInfoProperties)
             '----- ouverture des fichiers word
             document = My.Component.ApplicationManager.Application.Documents.Open(Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")))
             ' PreTest later requires this document to be the active one.
@@ -138,7 +138,7 @@ Friend Class AU3x8505
             ' This snapshot of the theme is what PreTest compares against at 183. It must be taken
             ' after Init has opened the document and before the user edits it. If InitComplete did
             ' not run, the comparison gets Nothing.
-            initThemeProperties = ot.mGetThemeProperties(document)
+            initThemeProperties = ot.getPropertiesTheme(document.DocumentTheme)
         Catch objJalralorException As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
             Throw
@@ -159,7 +159,7 @@ Friend Class AU3x8505
             ' Each check returns its first non-ready state at once, and later checks assume the
             ' earlier ones passed. Keep this order.
             Dim state As AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks(Resources, False)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
@@ -167,39 +167,39 @@ Friend Class AU3x8505
             My.Component.ApplicationManager.Activate()
             state = My.Component.PreTest.GetDocument(Resources, document, Paths.WorkingFile(Resources, _
                     Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
             '------------ le document est il le document actif
             state = My.Component.PreTest.IsDocumentActive(Resources, document)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
             '-------------- verification que l'affichage n'est pas masqué
             state = My.Component.PreTest.ViewIncorrect(Resources)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
             '-------------- le signet existe il
             state = My.Component.PreTest.BookmarkExists(Resources, document, New String() {"e01", "s01"})
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
             '-------------- Verif de la structure du tableau
             state = My.Component.PreTest.StructureTableOk(Resources, document, 1, 1, 3, 3, 9)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
             '--------------- tests des themes
             state = My.Component.PreTest.isCorrectTheme(Resources, initThemeProperties, document.DocumentTheme)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
@@ -236,7 +236,7 @@ Friend Class AU3x8505
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
                 ' Returning here still runs the Finally block. A wrong style is a normal result,
                 ' not an error, so the state stays Ready.
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             result.Score = 100
@@ -258,7 +258,7 @@ Friend Class AU3x8505
             document = Nothing
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As AssignedUnit.ReadyState
@@ -266,12 +266,12 @@ Friend Class AU3x8505
         Try
 
             Dim state As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Resources, False)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On a path error, the files in the working folders are still closed. Even when
                 ' that succeeds, the original non-ready state is returned.
-                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.JalralorPathError Then
+                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Resources), Me.Paths(Resources, False), Resources)
-                    If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                    If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return state
                     End If
@@ -286,7 +286,7 @@ Friend Class AU3x8505
 
             '--Fermeture et restauration des autres fichiers
             state = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return state
             End If
@@ -295,14 +295,14 @@ Friend Class AU3x8505
             My.Component.TestComplete.RestoreUserParameters(userParameters)
 
             state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Resources), Me.Paths(Resources, False), Resources)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return state
             End If
 
             state = My.Component.TestComplete.FinalTasks(Resources)
 
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return state
             End If

@@ -41,12 +41,12 @@ Class AU3x8506
     ''' saving it.
     ''' </summary>
     Private userParameters As Tools.UserParameters
-    Private document As Word.Document = Nothing
+    Private document As Microsoft.Office.Interop.Word.Document = Nothing
     ''' <summary>
     ''' Set in Test and read by ModifyOtherBorder, which relies on this field rather than
     ''' fetching row 1 itself.
     ''' </summary>
-    Private row1 As Word.Row = Nothing
+    Private row1 As Microsoft.Office.Interop.Word.Row = Nothing
     ''' <summary>
     ''' Theme snapshot filled by InitComplete and read by PreTest. It is Nothing until
     ''' InitComplete has run.
@@ -92,7 +92,7 @@ Class AU3x8506
             ' When the application check does not return Initialized, the method stops before
             ' emptying folders or saving user parameters, and the base PreInit is not called.
             ' userParameters then stays Nothing.
-            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Initialized Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return ready
             End If
@@ -100,7 +100,7 @@ Class AU3x8506
             ' --------------------------------------------------------------
             ' Vide les dossiers de l'unité fonctionnelle
             ' --------------------------------------------------------------
-            Component.FileSystem.EmptyTheFolder(Paths(Resources, False))
+            Client.Plugin.Base.Component.FileSystem.EmptyTheFolder(Paths(Resources, False))
 
             ' --------------------------------------------------------------
             ' Activation de l'application  
@@ -148,7 +148,7 @@ Class AU3x8506
             ' opened and the document checked will differ.
             fi = New FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
             fosInfos.FileInfosList.Add(fi)
-            Component.FileSystem.FileCopy(fosInfos)
+            Client.Plugin.Base.Component.FileSystem.FileCopy(fosInfos)
 
             ' The copy in the working folder is opened, not the source file.
             document = My.Component.ApplicationManager.Application.Documents.Open(FileName:=Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")))
@@ -229,7 +229,7 @@ Class AU3x8506
             ' Each pre-test step returns its own non-Initialized state at once. The order of
             ' the steps therefore decides which problem the trainee is told about first, and
             ' the later steps are skipped.
-            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Initialized Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ready
             End If
@@ -244,7 +244,7 @@ Class AU3x8506
             ' Récupération d'un objet "Document" grâce au nom du document
             ' --------------------------------------------------------------
             ready = My.Component.PreTest.GetDocument(Resources, document, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Initialized Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ready
             End If
@@ -253,7 +253,7 @@ Class AU3x8506
             ' Vérifie que la fenêtre du document est active
             ' --------------------------------------------------------------
             ready = My.Component.PreTest.IsDocumentActive(Resources, document)
-            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Initialized Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ready
             End If
@@ -262,7 +262,7 @@ Class AU3x8506
             ' Affichage incorrect
             ' --------------------------------------------------------------
             ready = My.Component.PreTest.ViewIncorrect(Resources)
-            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Initialized Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ready
             End If
@@ -273,7 +273,7 @@ Class AU3x8506
             ready = My.Component.PreTest.BookmarkExists(Resources, document, New String() {"e01", "s01"})
             ' The names e01 and s01 are passed as given to the bookmark check. A
             ' non-Initialized result stops the pre-test here.
-            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Initialized Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ready
             End If
@@ -283,7 +283,7 @@ Class AU3x8506
             ' Vérification de la structure (nombre de lignes, colonnes..)
             ' --------------------------------------------------------------
             ready = My.Component.PreTest.structureTableOk(Resources, document, 1, 1, 3, 3, 9)
-            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Initialized Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ready
             End If
@@ -294,7 +294,7 @@ Class AU3x8506
             ready = My.Component.PreTest.isCorrectTheme(Resources, initThemeProperties, document.DocumentTheme)
             ' This comparison needs the snapshot taken in InitComplete. If that phase has not
             ' run, the snapshot passed here is Nothing.
-            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Initialized Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ready
             End If
@@ -328,19 +328,19 @@ Class AU3x8506
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_SRF")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Initialized)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             If ModifyOtherBorder() Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Initialized)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             If Not (ColorsOK(row1)) Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_C")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Initialized)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             ' Tout est fait correctement, quelque soit le nombre d'essais 
             result.Score = 100
@@ -367,7 +367,7 @@ Class AU3x8506
             row1 = Nothing
         End Try
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Initialized)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     ''' <summary>
@@ -381,17 +381,17 @@ Class AU3x8506
             ' Traitements courants
             ' --------------------------------------------------------------
             Dim ready As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Resources, False)
-            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Initialized Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only the NeedCorrecting state also closes files left open in the exercise
                 ' folders before returning. Any other non-Initialized state returns straight
                 ' away.
-                If ready.ReadyState = AssignedUnit.ReadyState.EnuReadyState.NeedCorrecting Then
+                If ready.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     ' --------------------------------------------------------------
                     ' Maintenant qu'on a fermé le document, on ferme tous les
                     ' documents ouverts dans les dossiers de l'I.FE.
                     ' --------------------------------------------------------------
                     Dim readyClose As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
-                    If readyClose.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Initialized Then
+                    If readyClose.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return readyClose
                     End If
@@ -418,7 +418,7 @@ Class AU3x8506
             ready = My.Component.TestComplete.CloseOtherFiles(Resources)
             ' User parameters are put back only after the other files have closed
             ' successfully. If closing fails, this early return leaves them unrestored.
-            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Initialized Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return ready
             End If
@@ -435,7 +435,7 @@ Class AU3x8506
             ready = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
             ' This runs after the working file and the other files have been closed and the
             ' user parameters restored.
-            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Initialized Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return ready
             End If
@@ -444,7 +444,7 @@ Class AU3x8506
             ' Dernières tâches communes
             ' --------------------------------------------------------------
             ready = My.Component.TestComplete.FinalTasks(Resources)
-            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Initialized Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return ready
             End If
@@ -471,15 +471,15 @@ Class AU3x8506
     ''' Returns True only when row 1 has a visible bottom border exactly 3 pt wide. Errors are
     ''' wrapped with the BottomBorder error number.
     ''' </summary>
-    Private Function BottomBorder(ByVal rowNumber As Word.Row) As Boolean
+    Private Function BottomBorder(ByVal rowNumber As Microsoft.Office.Interop.Word.Row) As Boolean
         Tools.TraceHelp.DebutTrace(Me.GetType.ToString, "BottomBorder")
         Try
             ' Any line style other than none is accepted, but the width must be exactly 3 pt.
             ' A 1.5 pt or 4.5 pt bottom border returns False, while a dashed 3 pt border
             ' returns True. OrElse stops before the width is read when there is no line.
-            If CType(rowNumber.Borders(Word.WdBorderType.wdBorderBottom).LineStyle, [Word] _
-                .WdLineStyle) = Word.WdLineStyle.wdLineStyleNone OrElse CType(rowNumber.Borders(Word.WdBorderType _
-                .wdBorderBottom).LineWidth, Word.WdLineWidth) <> Word.WdLineWidth.wdLineWidth300pt Then
+            If CType(rowNumber.Borders(Microsoft.Office.Interop.Word.WdBorderType.wdBorderBottom).LineStyle, Microsoft.Office.Interop.Word _
+                .WdLineStyle) = Microsoft.Office.Interop.Word.WdLineStyle.wdLineStyleNone OrElse CType(rowNumber.Borders(Microsoft.Office.Interop.Word.WdBorderType _
+                .wdBorderBottom).LineWidth, Microsoft.Office.Interop.Word.WdLineWidth) <> Microsoft.Office.Interop.Word.WdLineWidth.wdLineWidth300pt Then
 
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "BottomBorder", "False")
                 Return False
@@ -506,23 +506,23 @@ Class AU3x8506
     ''' </summary>
     Private Function ModifyOtherBorder() As Boolean
         Tools.TraceHelp.DebutTrace(Me.GetType.ToString, "ModifyOtherBorder")
-        Dim row2, row3 As Word.Row
+        Dim row2, row3 As Microsoft.Office.Interop.Word.Row
         Try
             ' ------------------------------------------------------------------
             ' si la fusion de cellule est faite dans le mauvais sens,
             ' l'utilisateur aura modifie une autre bordure.
             ' obligatoirement la premiere ligne est passe de 3 cellules à une celule apres la fusion
             ' ------------------------------------------------------------------
-            For Each row As Word.Row In document.Tables(1).Rows
+            For Each row As Microsoft.Office.Interop.Word.Row In document.Tables(1).Rows
                 ' Every row must keep 0.5 pt left and right borders and no diagonal line in
                 ' either direction. The conditions are joined with Or rather than OrElse, so
                 ' all four border properties are read for each row even when the first one
                 ' already fails.
-                If Not (row.Borders(Word.WdBorderType.wdBorderLeft).LineWidth = Word.WdLineWidth.wdLineWidth050pt) Or _
-                    Not (row.Borders(Word.WdBorderType.wdBorderRight).LineWidth = Word.WdLineWidth.wdLineWidth050pt) Or _
-                    CType(row.Borders(Word.WdBorderType.wdBorderDiagonalDown).LineStyle, [Word].WdLineStyle) <> [Word] _
-                    .WdLineStyle.wdLineStyleNone Or CType(row.Borders(Word.WdBorderType.wdBorderDiagonalUp).LineStyle, [Word] _
-                    .WdLineStyle) <> [Word].WdLineStyle.wdLineStyleNone Then
+                If Not (row.Borders(Microsoft.Office.Interop.Word.WdBorderType.wdBorderLeft).LineWidth = Microsoft.Office.Interop.Word.WdLineWidth.wdLineWidth050pt) Or _
+                    Not (row.Borders(Microsoft.Office.Interop.Word.WdBorderType.wdBorderRight).LineWidth = Microsoft.Office.Interop.Word.WdLineWidth.wdLineWidth050pt) Or _
+                    CType(row.Borders(Microsoft.Office.Interop.Word.WdBorderType.wdBorderDiagonalDown).LineStyle, Microsoft.Office.Interop.Word.WdLineStyle) <> Microsoft.Office.Interop.Word _
+                    .WdLineStyle.wdLineStyleNone Or CType(row.Borders(Microsoft.Office.Interop.Word.WdBorderType.wdBorderDiagonalUp).LineStyle, Microsoft.Office.Interop.Word _
+                    .WdLineStyle) <> Microsoft.Office.Interop.Word.WdLineStyle.wdLineStyleNone Then
                     Tools.TraceHelp.FinTrace(Me.GetType.ToString, "ModifyOtherBorder", "True")
                     Return True
                 End If
@@ -537,12 +537,12 @@ Class AU3x8506
             ' once its three cells have been merged into one. Rows 2 and 3 must keep a 0.5 pt
             ' bottom border and single vertical lines between their cells. Row 1 is read from
             ' the field set in Test, so this method only works after Test has assigned it.
-            If Not (row1.Borders(Word.WdBorderType.wdBorderTop).LineWidth = Word.WdLineWidth.wdLineWidth050pt) Or (CType(row1.Borders(Word.WdBorderType.wdBorderVertical _
-            ).LineStyle, [Word].WdLineStyle) <> Word.WdLineStyle.wdLineStyleNone) Or _
-            Not (row2.Borders(Word.WdBorderType.wdBorderBottom).LineWidth = Word.WdLineWidth.wdLineWidth050pt) Or _
-            Not (row2.Borders(Word.WdBorderType.wdBorderVertical).LineStyle = [Word].WdLineStyle.wdLineStyleSingle) Or _
-            Not (row3.Borders(Word.WdBorderType.wdBorderBottom).LineWidth = Word.WdLineWidth.wdLineWidth050pt) Or _
-            Not (row3.Borders(Word.WdBorderType.wdBorderVertical).LineStyle = [Word].WdLineStyle.wdLineStyleSingle) Then
+            If Not (row1.Borders(Microsoft.Office.Interop.Word.WdBorderType.wdBorderTop).LineWidth = Microsoft.Office.Interop.Word.WdLineWidth.wdLineWidth050pt) Or (CType(row1.Borders(Microsoft.Office.Interop.Word.WdBorderType.wdBorderVertical _
+            ).LineStyle, Microsoft.Office.Interop.Word.WdLineStyle) <> Microsoft.Office.Interop.Word.WdLineStyle.wdLineStyleNone) Or _
+            Not (row2.Borders(Microsoft.Office.Interop.Word.WdBorderType.wdBorderBottom).LineWidth = Microsoft.Office.Interop.Word.WdLineWidth.wdLineWidth050pt) Or _
+            Not (row2.Borders(Microsoft.Office.Interop.Word.WdBorderType.wdBorderVertical).LineStyle = Microsoft.Office.Interop.Word.WdLineStyle.wdLineStyleSingle) Or _
+            Not (row3.Borders(Microsoft.Office.Interop.Word.WdBorderType.wdBorderBottom).LineWidth = Microsoft.Office.Interop.Word.WdLineWidth.wdLineWidth050pt) Or _
+            Not (row3.Borders(Microsoft.Office.Interop.Word.WdBorderType.wdBorderVertical).LineStyle = Microsoft.Office.Interop.Word.WdLineStyle.wdLineStyleSingle) Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "ModifyOtherBorder", "True")
                 Return True
             End If
@@ -567,13 +567,13 @@ Class AU3x8506
     ''' Returns True only when row 1's shading has an automatic pattern colour and the exact
     ''' expected background value.
     ''' </summary>
-    Private Function ColorsOK(ByVal rowNumber As Word.Row) As Boolean
+    Private Function ColorsOK(ByVal rowNumber As Microsoft.Office.Interop.Word.Row) As Boolean
         Tools.TraceHelp.DebutTrace(Me.GetType.ToString, "ColorsOK")
         Try
             ' Both shading values must match exactly: the pattern colour must be automatic and
             ' the background must equal 6299648. A colour that looks the same on screen but
             ' has another numeric value fails the check.
-            If CInt(rowNumber.Shading.ForegroundPatternColor) <> Word.WdColor.wdColorAutomatic Or CInt(rowNumber.Shading.BackgroundPatternColor) _
+            If CInt(rowNumber.Shading.ForegroundPatternColor) <> Microsoft.Office.Interop.Word.WdColor.wdColorAutomatic Or CInt(rowNumber.Shading.BackgroundPatternColor) _
               <> 6299648 Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "ColorsOK", "False")
                 Return False

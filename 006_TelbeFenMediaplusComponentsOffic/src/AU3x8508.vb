@@ -81,7 +81,7 @@ Friend Class AU3x8508
 
             '  L'initialisation
             ' Vider le répertoire
-            FileSystem.EmptyTheFolder(Paths.FormationFolder(Resources, False))
+            FileSystem.EmptyTheFolder(Paths.SourceFolder(Resources, False))
             ' Effectuer les tâches communes
             My.Component.PreInit.CommonTasks(Resources.ApplicationProcessName, Resources, Nothing)
             ' Sauvegarder les paramètres de l'utilisateur
@@ -391,9 +391,9 @@ Friend Class AU3x8508
             If aReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only NotReady makes this method close the files in the working and training
                 ' folders. Other non-Ok states return without closing anything.
-                If aReturn.ReadyState = AssignedUnit.ReadyState.EnuReadyState.NotReady Then
+                If aReturn.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     ' Erreur sur TUE (on ferme les fichiers)
-                    Dim aCloseReturn As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.FormationFolder(Resources, False), Resources)
+                    Dim aCloseReturn As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFolder(Resources, False), Resources)
                     ' If closing fails, its result is returned instead of the original error
                     ' state.
                     If aCloseReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
@@ -427,7 +427,7 @@ Friend Class AU3x8508
 
             ' Avant de lancer les tâches communes, il faut s'assurer qu'aucun fichiers ne soit ouvert
             ' Toujours par sécurité
-            aReturn = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.FormationFolder(Resources, False), Resources)
+            aReturn = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFolder(Resources, False), Resources)
             ' A second sweep of both folders runs right before FinalTasks, so it runs with no
             ' file from them left open even if the earlier closes left one.
             If aReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then

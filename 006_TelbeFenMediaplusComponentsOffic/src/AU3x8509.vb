@@ -68,14 +68,14 @@ Friend Class AU3x8509
             returnValue = My.Component.PreInit.IsValidApplication(Me.Resources)
             ' If the application check fails, the folders are not emptied and userParameters
             ' stays Nothing.
-            If returnValue.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If returnValue.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return returnValue
             End If
 
             ' Vider les dossiers de l'unité
             Client.Plugin.Base.Component.FileSystem.EmptyTheFolder(Paths.WorkingFolder(Me.Resources))
-            Client.Plugin.Base.Component.FileSystem.EmptyTheFolder(Paths.ResourceFolder(Me.Resources))
+            Client.Plugin.Base.Component.FileSystem.EmptyTheFolder(Paths.SourceFolder(Me.Resources))
 
             My.Component.PreInit.CommonTasks(Me.Resources.ApplicationProcessName, Me.Resources)
 
@@ -198,7 +198,7 @@ Friend Class AU3x8509
             ' Each check returns its ReadyState as soon as it is not Ready, so later checks
             ' run only after the earlier ones pass.
             returnValue = My.Component.PreTest.CommonTasks(Me.Resources, False)
-            If returnValue.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If returnValue.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return returnValue
             End If
@@ -206,26 +206,26 @@ Friend Class AU3x8509
             My.Component.ApplicationManager.Activate()
 
             returnValue = My.Component.PreTest.GetDocument(Me.Resources, Me.document, Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Me.Paths)
-            If returnValue.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If returnValue.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return returnValue
             End If
 
             returnValue = My.Component.PreTest.IsDocumentActive(Me.Resources, Me.document)
-            If returnValue.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If returnValue.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return returnValue
             End If
 
             returnValue = My.Component.PreTest.ViewIncorrect(Me.Resources)
-            If returnValue.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If returnValue.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return returnValue
             End If
 
             ' The bookmark names are passed exactly as they appear in the practice document.
             returnValue = My.Component.PreTest.BookmarkExists(Me.Resources, Me.document, New String() {"e01", "s01"})
-            If returnValue.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If returnValue.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return returnValue
             End If
@@ -233,7 +233,7 @@ Friend Class AU3x8509
             ' This check runs last, after the document has been found, activated and its
             ' bookmarks confirmed. Test depends on it to guarantee a single table.
             returnValue = Me.isTableOk509(Me.Resources, Me.document)
-            If returnValue.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If returnValue.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return returnValue
             End If
@@ -277,7 +277,7 @@ Friend Class AU3x8509
                 result.Message = Me.Resources.GetStringValue("Html_Response_A")
 
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_A")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' Any exception while reading the column or cell counts is scored as a wrong
@@ -293,7 +293,7 @@ Friend Class AU3x8509
                     result.Message = Me.Resources.GetStringValue("Html_Response_SRF")
 
                     Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_SRF")
-                    Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                    Return New ReadyState(ReadyState.EnuReadyState.Ok)
                 End If
 
                 ' Seven cells is three rows of three, less the two cells absorbed when the
@@ -303,7 +303,7 @@ Friend Class AU3x8509
                     result.Message = Me.Resources.GetStringValue("Html_Response_A")
 
                     Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_A")
-                    Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                    Return New ReadyState(ReadyState.EnuReadyState.Ok)
                 End If
 
             Catch ex As Exception
@@ -312,7 +312,7 @@ Friend Class AU3x8509
                 result.Message = Me.Resources.GetStringValue("Html_Response_A")
 
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_A")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End Try
 
 
@@ -339,7 +339,7 @@ Friend Class AU3x8509
         End Try
 
         Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Ok")
-        Return New ReadyState(ReadyState.EnuReadyState.Ready)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
     End Function
 #End Region
@@ -360,12 +360,12 @@ Friend Class AU3x8509
             ' Parameter restoration and file closing below run only when CommonTasks returns
             ' Ready. For CloseAllFiles, the files in the working and resource folders are
             ' closed first. A failure there is returned instead of the original state.
-            If returnValue.ReadyState <> ReadyState.EnuReadyState.Ready Then
-                If returnValue.ReadyState = ReadyState.EnuReadyState.CloseAllFiles Then
+            If returnValue.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                If returnValue.ReadyState = ReadyState.EnuReadyState.Ko Then
                     Dim closeValue As ReadyState
-                    closeValue = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.ResourceFolder(Me.Resources), Me.Resources)
+                    closeValue = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.SourceFolder(Me.Resources), Me.Resources)
 
-                    If closeValue.ReadyState <> ReadyState.EnuReadyState.Ready Then
+                    If closeValue.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                         Return closeValue
                     End If
@@ -381,7 +381,7 @@ Friend Class AU3x8509
             My.Component.TestComplete.CloseWorkingFile(Me.Resources, 1)
 
             returnValue = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If returnValue.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If returnValue.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return returnValue
             End If
@@ -390,14 +390,14 @@ Friend Class AU3x8509
 
             ' The files in the working and resource folders are closed last, after the user
             ' parameters have been restored.
-            returnValue = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.ResourceFolder(Me.Resources), Me.Resources)
-            If returnValue.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            returnValue = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.SourceFolder(Me.Resources), Me.Resources)
+            If returnValue.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return returnValue
             End If
 
             returnValue = My.Component.TestComplete.FinalTasks(Me.Resources)
-            If returnValue.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If returnValue.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return returnValue
             End If
@@ -441,14 +441,14 @@ Friend Class AU3x8509
                 messageBoxParam = New MessageBoxContent()
                 messageBoxParam.Message = resources.GetStringValue("General_Message_D")
                 messageBoxParam.Title = resources.GetStringValue("MessageBox_Title_Warning")
-                messageBoxParam.Buttons = Windows.Forms.MessageBoxButtons.OK
-                messageBoxParam.Icon = Windows.Forms.MessageBoxIcon.Exclamation
+                messageBoxParam.Buttons = System.Windows.Forms.MessageBoxButtons.OK
+                messageBoxParam.Icon = System.Windows.Forms.MessageBoxIcon.Exclamation
 
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "isTableOk509", "ShowDialogAndStartAgain")
                 Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndStartAgain, messageBoxParam)
             End If
             Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "isTableOk509", "Ok")
-            Return New ReadyState(ReadyState.EnuReadyState.Ready)
+            Return New ReadyState(ReadyState.EnuReadyState.Ok)
         Catch ex As WindowsApplicationException
             Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "isTableOk509")
             Throw

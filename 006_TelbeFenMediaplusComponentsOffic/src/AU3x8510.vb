@@ -259,7 +259,7 @@ Friend Class AU3x8510
                 ' When a new process was started, the files left open in the working folders
                 ' are closed first. If that closing fails, its result is returned in place of
                 ' the original one.
-                If functionReturnValue.ReadyState = ReadyState.enuReadyState.ErrorNewProcessStart Then
+                If functionReturnValue.ReadyState = ReadyState.enuReadyState.Ko Then
                     'Fermeture des documents restants
                     Dim closeReturnValue As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(resources), Paths(resources, False), resources)
                     If closeReturnValue.ReadyState <> ReadyState.enuReadyState.Ok Then
@@ -340,7 +340,7 @@ Friend Class AU3x8510
                 ' This trace label records that the user is shown a message and the step
                 ' starts again.
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "isTableOk510", "ShowDialogAndStartAgain")
-                Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.ErrorWithMessageAndUndoJalralor, messageContent)
+                Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ko, messageContent)
             End If
 
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "isTableOk510", "Ok")

@@ -91,13 +91,13 @@ End Property
       Dim rsReady As ReadyState = My.Component.PreInit.IsValidApplication(Resources)
       ' When the application check fails, its state is returned as is and the base PreInit is
       ' not called.
-      If rsReady.ReadyState <> ReadyState.EnuReadyState.Ready Then
+      If rsReady.ReadyState <> ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
         Return rsReady
       End If
 
       'Vide le répertoire des fichiers sources avant de commencer les manipulations
-      Client.Plugin.Base.Component.FileSystem.EmptyTheFolder(Paths.SourceFilePath(Resources))
+      Client.Plugin.Base.Component.FileSystem.EmptyTheFolder(Paths.SourceFolder(Resources))
 
       'Renaomme le processus officeword.exe qui sera affiché dans le gestionnaire de tâches par le processus xxx.exe (xxx : nom du fichier de configuration)
       '  qui executera l'aùdit.
@@ -228,7 +228,7 @@ End Property
 
       'Lancement des tests de faisabilité.
       rsReady = My.Component.PreTest.CommonTasks(Resources, False)
-      If rsReady.ReadyState <> ReadyState.EnuReadyState.Ready Then
+      If rsReady.ReadyState <> ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
         Return rsReady
       End If
@@ -241,14 +241,14 @@ End Property
                                                  Paths.WorkingFile(Resources, _
                                                                    Resources.GetStringValue("File_DestinationName_1")), _
                                                  Paths)
-      If rsReady.ReadyState <> ReadyState.EnuReadyState.Ready Then
+      If rsReady.ReadyState <> ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
         Return rsReady
       End If
 
       'Test si le document est actif ou non.
       rsReady = My.Component.PreTest.IsDocumentActive(Resources, document)
-      If rsReady.ReadyState <> ReadyState.EnuReadyState.Ready Then
+      If rsReady.ReadyState <> ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
         Return rsReady
       End If
@@ -256,7 +256,7 @@ End Property
 
       'On met le document Word en page de garde
       rsReady = My.Component.PreTest.ViewIncorrect(Resources)
-      If rsReady.ReadyState <> ReadyState.EnuReadyState.Ready Then
+      If rsReady.ReadyState <> ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
         Return rsReady
       End If
@@ -267,14 +267,14 @@ End Property
                                                           document, _
                                                           New String() {"e01", _
                                                                         "s01"})
-      If rsReady.ReadyState <> ReadyState.EnuReadyState.Ready Then
+      If rsReady.ReadyState <> ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
         Return rsReady
       End If
 
       'Test la structure du tableau cible.
       rsReady = My.Component.PreTest.structureTableOk(Resources, document, 2, 1, 2, 7, 14)
-      If rsReady.ReadyState <> ReadyState.EnuReadyState.Ready Then
+      If rsReady.ReadyState <> ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
         Return rsReady
       End If
@@ -288,7 +288,7 @@ End Property
       ' The learner's current values are compared with the snapshot. A non-Ready state stops the
       ' pre-test before Test runs.
       rsReady = My.Component.PreTest.valuesTableOk(Resources, initialValuesTable, AuDocumentInitialValues, False)
-      If rsReady.ReadyState <> ReadyState.EnuReadyState.Ready Then
+      If rsReady.ReadyState <> ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
         Return rsReady
 
@@ -336,7 +336,7 @@ End Property
         result.Score = 0
         result.Message = Resources.GetStringValue("Html_Response_SRF")
         TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_SRF")
-        Return New ReadyState(ReadyState.EnuReadyState.Ready)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
       End If
 
       ' Exactly one field is required. Zero fields or several fields both lead to response A
@@ -346,7 +346,7 @@ End Property
         result.Score = 0
         result.Message = Resources.GetStringValue("Html_Response_A")
         TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_A")
-        Return New ReadyState(ReadyState.EnuReadyState.Ready)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
       End If
 
       ' The learner's display setting for this field is kept here so that every exit below can
@@ -363,7 +363,7 @@ End Property
         ' Each early return from here on restores the saved ShowCodes value. The empty-cell and
         ' field-count cases above return before the setting was changed.
         document.Tables(1).Columns(2).Cells(7).Range.Fields(1).ShowCodes = AfficheDesChampsBooleen
-        Return New ReadyState(ReadyState.EnuReadyState.Ready)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
       End If
 
       ' With codes hidden, Range.Text carries the field result followed by the end-of-cell mark
@@ -376,7 +376,7 @@ End Property
         TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_B")
         '!1 Field but Bad Value
         document.Tables(1).Columns(2).Cells(7).Range.Fields(1).ShowCodes = AfficheDesChampsBooleen
-        Return New ReadyState(ReadyState.EnuReadyState.Ready)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
       End If
 
       ' Full marks are given only when the cell holds one formula field whose displayed result
@@ -402,7 +402,7 @@ End Property
     TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Ok")
     ' Ready is returned for every graded outcome, including a score of 0. The mark travels in
     ' result, and only an exception signals that the phase itself failed.
-    Return New ReadyState(ReadyState.EnuReadyState.Ready)
+    Return New ReadyState(ReadyState.EnuReadyState.Ok)
   End Function
 
   ''' <summary>
@@ -418,13 +418,13 @@ End Property
     Try
       'Lancement des tests de faisabilité.
       Dim rsReady As ReadyState = My.Component.TestComplete.CommonTasks(Resources, False)
-      If rsReady.ReadyState <> ReadyState.EnuReadyState.Ready Then
+      If rsReady.ReadyState <> ReadyState.EnuReadyState.Ok Then
         ' On a fatal state the files in the working and source folders are closed before
         ' leaving. If that cleanup fails, its own state is returned in place of the original
         ' one.
-        If rsReady.ReadyState = ReadyState.EnuReadyState.Fatal Then
-          Dim rsReadyClose As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFilePath(Resources), Resources)
-          If rsReadyClose.ReadyState <> ReadyState.EnuReadyState.Ready Then
+        If rsReady.ReadyState = ReadyState.EnuReadyState.Ko Then
+          Dim rsReadyClose As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFolder(Resources), Resources)
+          If rsReadyClose.ReadyState <> ReadyState.EnuReadyState.Ok Then
             TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
             Return rsReadyClose
           End If
@@ -441,7 +441,7 @@ End Property
 
       'Ferme tous les autres docments Office Word ouverts.
       rsReady = My.Component.TestComplete.CloseOtherFiles(Resources)
-      If rsReady.ReadyState <> ReadyState.EnuReadyState.Ready Then
+      If rsReady.ReadyState <> ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
         Return rsReady
       End If
@@ -450,15 +450,15 @@ End Property
       My.Component.TestComplete.RestoreUserParameters(userParameters)
 
       'Supprimer tous les fichiers des rep jalralor2 et jalralor3.
-      rsReady = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFilePath(Resources), Resources)
-      If rsReady.ReadyState <> ReadyState.EnuReadyState.Ready Then
+      rsReady = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFolder(Resources), Resources)
+      If rsReady.ReadyState <> ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
         Return rsReady
       End If
 
       ' Libère les objets.
       rsReady = My.Component.TestComplete.FinalTasks(Resources)
-      If rsReady.ReadyState <> ReadyState.EnuReadyState.Ready Then
+      If rsReady.ReadyState <> ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
         Return rsReady
       End If

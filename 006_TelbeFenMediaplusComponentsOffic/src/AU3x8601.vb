@@ -60,7 +60,7 @@ Partial Class AU3x8601
             ' Any state other than ClosedAssignedUnit is handed straight back to the caller.
             ' The folder is then not purged and userParameters stays Nothing, although
             ' TestComplete later reads it.
-            If auValid.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ClosedAssignedUnit Then
+            If auValid.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return auValid
             End If
@@ -201,7 +201,7 @@ Partial Class AU3x8601
         Try
 
             Dim au As AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks(Me.Resources, False)
-            If au.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ClosedAssignedUnit Then
+            If au.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return au
             End If
@@ -213,21 +213,21 @@ Partial Class AU3x8601
             au = My.Component.PreTest.GetDocument(Me.Resources, Me.document, Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Me.Paths)
             ' GetDocument receives both the stored reference and the path of the working copy,
             ' so it can find the document even if the reference no longer matches.
-            If au.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ClosedAssignedUnit Then
+            If au.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return au
             End If
 
             'VERIFICATION VUE DOCUMENT INCORRECT
             au = My.Component.PreTest.IsDocumentActive(Me.Resources, Me.document)
-            If au.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ClosedAssignedUnit Then
+            If au.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return au
             End If
 
             'VERIFICATION VUE DOCUMENT
             au = My.Component.PreTest.ViewIncorrect(Me.Resources)
-            If au.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ClosedAssignedUnit Then
+            If au.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return au
             End If
@@ -236,7 +236,7 @@ Partial Class AU3x8601
             au = My.Component.PreTest.BookmarkExists(Me.Resources, Me.document, New String() {"e01"})
             ' Only bookmark "e01" is required. A missing bookmark stops the phase before the
             ' shapes check.
-            If au.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ClosedAssignedUnit Then
+            If au.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return au
             End If
@@ -245,7 +245,7 @@ Partial Class AU3x8601
             au = Me.isShapesOk601(Me.document)
             ' The shapes check runs last and is reached only when the document, view and
             ' bookmark checks have all passed.
-            If au.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ClosedAssignedUnit Then
+            If au.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return au
             End If
@@ -282,15 +282,15 @@ Partial Class AU3x8601
         Try
 
             Dim au As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Resources, False)
-            If au.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ClosedAssignedUnit Then
+            If au.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' On OpenedAssignedUnit, files left open in the working and source folders are
                 ' closed before returning. If that closing fails, its state is returned
                 ' instead of the original one.
-                If au.ReadyState = AssignedUnit.ReadyState.EnuReadyState.OpenedAssignedUnit Then
+                If au.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     ' The second path is the same folder that PreInit empties.
                     Dim auAnnule As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths(Me.Resources, False), Me.Resources)
-                    If auAnnule.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ClosedAssignedUnit Then
+                    If auAnnule.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return auAnnule
                     End If
@@ -309,7 +309,7 @@ Partial Class AU3x8601
             au = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
             ' A failure here returns before RestoreUserParameters, so user settings stay as
             ' the exercise left them.
-            If au.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ClosedAssignedUnit Then
+            If au.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return au
             End If
@@ -321,14 +321,14 @@ Partial Class AU3x8601
             au = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths(Me.Resources, False), Me.Resources)
             ' Open files are checked only after user parameters are restored, so a failure
             ' here still leaves the user's settings restored.
-            If au.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ClosedAssignedUnit Then
+            If au.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return au
             End If
 
             'APPEL DE TACHE FINALE
             au = My.Component.TestComplete.FinalTasks(Me.Resources)
-            If au.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ClosedAssignedUnit Then
+            If au.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return au
             End If

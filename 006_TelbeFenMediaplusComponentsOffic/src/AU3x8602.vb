@@ -39,13 +39,13 @@ Partial Friend Class AU3x8602
             ' Efface tous les fichiers du répertoire de travail + teste chemin et fichier source = Ecrit.trace...
             Dim preinitState As Client.Plugin.Base.AssignedUnit.ReadyState
             preinitState = My.Component.PreInit.IsValidApplication(Me.Resources)
-            If preinitState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If preinitState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return preinitState
             End If
             ' Emptied only after the application check returns Ready; on any other state the
             ' folder is left as it was.
-            Client.Plugin.Base.Component.FileSystem.EmptyTheFolder(Me.Paths.SourcePath(Me.Resources, False))
+            Client.Plugin.Base.Component.FileSystem.EmptyTheFolder(Me.Paths.SourceFolder(Me.Resources, False))
             ' Reset le fichier "word.xml"
             My.Component.PreInit.CommonTasks(Me.Resources.ApplicationProcessName, Me.Resources, Nothing)
             ' Sauvegarde des options d'Affichage de Word
@@ -133,7 +133,7 @@ Partial Friend Class AU3x8602
             ' Contrôles Communs
 
             pretestState = My.Component.PreTest.CommonTasks(Me.Resources, False)
-            If pretestState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If pretestState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return pretestState
             End If
@@ -144,42 +144,42 @@ Partial Friend Class AU3x8602
 
             ' Open the file to test
             pretestState = My.Component.PreTest.GetDocument(Me.Resources, Me.document, Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Me.Paths)
-            If pretestState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If pretestState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return pretestState
             End If
 
             ' Test if the working document is active
             pretestState = My.Component.PreTest.IsDocumentActive(Me.Resources, Me.document)
-            If pretestState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If pretestState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return pretestState
             End If
 
             '1 VIEW INCORRECT
             pretestState = My.Component.PreTest.ViewIncorrect(Me.Resources)
-            If pretestState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If pretestState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return pretestState
             End If
 
             '2 bookmarks
             pretestState = My.Component.PreTest.BookmarkExists(Me.Resources, Me.document, New String() {"e01"})
-            If pretestState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If pretestState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return pretestState
             End If
 
             'Tester qu'il y a bien 2 éléments dans le document
             pretestState = My.Component.PreTest.hasShapesOk(Me.Resources, Me.document)
-            If pretestState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If pretestState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return pretestState
             End If
 
             'Tester qu'il s'agit bien d'1 ellipse qui n'est pas celle du modèle
             pretestState = isEllipseOk(Me.document)
-            If pretestState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If pretestState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return pretestState
             End If
@@ -205,15 +205,15 @@ Partial Friend Class AU3x8602
             Dim testCompleteState As Client.Plugin.Base.AssignedUnit.ReadyState
             ' Contrôles Communs
             testCompleteState = My.Component.TestComplete.CommonTasks(Me.Resources, False)
-            If testCompleteState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If testCompleteState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only a Failure closes the files in the working and model folders; any other
                 ' non-Ready state is returned with the files left open.
-                If testCompleteState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Failure Then
+                If testCompleteState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     ' Fermeture de tous les fichiers qui se trouve dans le répertoire de travail et les répertoires modèles
-                    Dim closeAllFilesState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.SourcePath(Me.Resources, False), Me.Resources)
+                    Dim closeAllFilesState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.SourceFolder(Me.Resources, False), Me.Resources)
                     ' If closing fails, the closing state is returned instead of the original
                     ' Failure.
-                    If closeAllFilesState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                    If closeAllFilesState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                         Return closeAllFilesState
                     End If
@@ -233,7 +233,7 @@ Partial Friend Class AU3x8602
             ' Fermeture de tous les fichiers des modules externes utilisés (sauf Write)
             testCompleteState = My.Component.TestComplete.CloseOtherFiles(Resources)
             ' Returning here skips the user-parameter restore and the folder cleanup below.
-            If testCompleteState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If testCompleteState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return testCompleteState
             End If
@@ -241,16 +241,16 @@ Partial Friend Class AU3x8602
             ' Restore User Parameters
             My.Component.TestComplete.RestoreUserParameters(Me.userParameters)
             ' Fermeture de tous les fichiers qui se trouve dans le répertoire de travail et les répertoires modèles
-            testCompleteState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.SourcePath(Me.Resources, False), Me.Resources)
+            testCompleteState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.SourceFolder(Me.Resources, False), Me.Resources)
             ' The user parameters are restored before this cleanup, so a failure here still
             ' leaves them restored.
-            If testCompleteState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If testCompleteState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return testCompleteState
             End If
             ' Reached only when every close above reported Ready.
             testCompleteState = My.Component.TestComplete.FinalTasks(Me.Resources)
-            If testCompleteState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If testCompleteState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return testCompleteState
             End If

@@ -63,7 +63,7 @@ Partial Friend Class AU3x8603
                 My.Component.PreInit.IsValidApplication(Me.Resources)
             ' A state other than ReadyForTraitment is handed back as it is and the remaining
             ' preparation is skipped.
-            If (Not state.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyForTraitment) Then
+            If (Not state.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.TraceHelp.FinTrace(ME.GetType.ToString, "PreInit")
                 Return state
             End If
@@ -170,7 +170,7 @@ Partial Friend Class AU3x8603
             state = My.Component.PreTest.CommonTasks(Me.Resources, False)
             ' Checks run in this order and the first state other than ReadyForTraitment is
             ' returned, so each later check only sees a document that passed the earlier ones.
-            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyForTraitment _
+            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok _
             Then
                 Tools.TraceHelp.FinTrace(ME.GetType.ToString, "PreTest")
                 Return state
@@ -184,7 +184,7 @@ Partial Friend Class AU3x8603
             'Récupérer le document de travail
             '-------------------------------------
             state = My.Component.PreTest.GetDocument(Me.Resources, Me.document, Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Me.Paths)
-            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyForTraitment Then
+            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(ME.GetType.ToString, "PreTest")
                 Return state
             End If
@@ -192,14 +192,14 @@ Partial Friend Class AU3x8603
             ' The retrieved document must still be the active one before the view and content
             ' checks run.
             state = My.Component.PreTest.IsDocumentActive(Me.Resources, Me.document)
-            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyForTraitment Then
+            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(ME.GetType.ToString, "PreTest")
                 Return state
             End If
 
             'Vue mise en page
             state = My.Component.PreTest.ViewIncorrect(Me.Resources)
-            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyForTraitment Then
+            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(ME.GetType.ToString, "PreTest")
                 Return state
             End If
@@ -207,21 +207,21 @@ Partial Friend Class AU3x8603
             ' The bookmark named "e01" must exist in the working document; without it PreTest
             ' stops here.
             state = My.Component.PreTest.BookmarkExists(Me.Resources, Me.document, New String() {"e01"})
-            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyForTraitment Then
+            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(ME.GetType.ToString, "PreTest")
                 Return state
             End If
 
             'Vérification des objets d'une page
             state = My.Component.PreTest.hasShapesOk(Me.Resources, Me.document)
-            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyForTraitment Then
+            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(ME.GetType.ToString, "PreTest")
                 Return state
             End If
 
             ' Runs last, only once the shape check on the page has passed.
             state = isEllipseOk(Me.document)
-            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyForTraitment Then
+            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(ME.GetType.ToString, "PreTest")
                 Return state
             End If
@@ -255,14 +255,14 @@ Partial Friend Class AU3x8603
             ' TRAVAIL COMMUN 
             '''''''''''''''''
             state = My.Component.TestComplete.CommonTasks(Me.Resources, False)
-            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyForTraitment Then
+            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' A run that stopped before initialization can still leave copies open in the
                 ' working folders, so they are closed anyway. If that close fails, its state
                 ' is returned instead of NotInitializedYet.
-                If state.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.NotInitializedYet Then
+                If state.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim closeState As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = _
                         My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths(Me.Resources, False), Me.Resources)
-                    If closeState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyForTraitment Then
+                    If closeState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(ME.GetType.ToString, "TestComplete")
                         Return closeState
                     End If
@@ -280,7 +280,7 @@ Partial Friend Class AU3x8603
             My.Component.TestComplete.CloseWorkingFile(Me.Resources, 1)
 
             state = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyForTraitment Then
+            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(ME.GetType.ToString, "TestComplete")
                 Return state
             End If
@@ -290,14 +290,14 @@ Partial Friend Class AU3x8603
 
             'Fermeture des fichiers des dossiers.
             state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths(Me.Resources, False), Me.Resources)
-            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyForTraitment Then
+            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(ME.GetType.ToString, "TestComplete")
                 Return state
             End If
 
             'Exécute soit l'action finale soit l'actions exécutées dons PostTest
             state = My.Component.TestComplete.FinalTasks(Me.Resources)
-            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyForTraitment Then
+            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(ME.GetType.ToString, "TestComplete")
                 Return state
             End If

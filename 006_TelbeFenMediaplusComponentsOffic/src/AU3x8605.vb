@@ -91,7 +91,7 @@ Partial Class AU3x8605 : Inherits AssignedUnitModel
         Try
             'Vérifie si l'environnement de test est valide
             With My.Component.PreInit.IsValidApplication(MyClass.Resources)
-                If Not (.ReadyState = ReadyState.EnuReadyState.ReadyStateComplete) Then
+                If Not (.ReadyState = ReadyState.EnuReadyState.Ok) Then
                     Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                     ' Returning here skips SaveUserParameters, so userParameters stays
                     ' Nothing. The later phases pass it on as it is.
@@ -239,7 +239,7 @@ Partial Class AU3x8605 : Inherits AssignedUnitModel
             'Point commun between all Services before the Test
             'Teste si le document principal est bien ouvert
             With My.Component.PreTest.CommonTasks(MyClass.Resources, False)
-                If Not (.ReadyState = ReadyState.EnuReadyState.ReadyStateComplete) Then
+                If Not (.ReadyState = ReadyState.EnuReadyState.Ok) Then
                     Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                     Return .Self
                 End If
@@ -251,7 +251,7 @@ Partial Class AU3x8605 : Inherits AssignedUnitModel
 
             'Récupération du document de travail
             With My.Component.PreTest.GetDocument(Resources, document, Paths.WorkingFile(MyClass.Resources, MyClass.Resources.GetStringValue("File_DestinationName_1")), Paths)
-                If Not (.ReadyState = ReadyState.EnuReadyState.ReadyStateComplete) Then
+                If Not (.ReadyState = ReadyState.EnuReadyState.Ok) Then
                     Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                     Return .Self
                 End If
@@ -259,7 +259,7 @@ Partial Class AU3x8605 : Inherits AssignedUnitModel
 
             'Teste si une autre application n'a pas pris le focus 
             With My.Component.PreTest.IsDocumentActive(Resources, document)
-                If Not (.ReadyState = ReadyState.EnuReadyState.ReadyStateComplete) Then
+                If Not (.ReadyState = ReadyState.EnuReadyState.Ok) Then
                     Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                     Return .Self
                 End If
@@ -267,7 +267,7 @@ Partial Class AU3x8605 : Inherits AssignedUnitModel
 
             'Test si la vue avant le test est correcte
             With My.Component.PreTest.ViewIncorrect(MyClass.Resources)
-                If Not (.ReadyState = ReadyState.EnuReadyState.ReadyStateComplete) Then
+                If Not (.ReadyState = ReadyState.EnuReadyState.Ok) Then
                     Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                     Return .Self
                 End If
@@ -280,7 +280,7 @@ Partial Class AU3x8605 : Inherits AssignedUnitModel
             With My.Component.PreTest.BookmarkExists(MyClass.Resources, document, "e01")
                 ' The practice document copied in Init must contain a bookmark named e01, or
                 ' PreTest stops here.
-                If Not (.ReadyState = ReadyState.EnuReadyState.ReadyStateComplete) Then
+                If Not (.ReadyState = ReadyState.EnuReadyState.Ok) Then
                     Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                     Return .Self
                 End If
@@ -288,7 +288,7 @@ Partial Class AU3x8605 : Inherits AssignedUnitModel
 
             'Vérifie les formes du document
             With My.Component.PreTest.hasShapesOk(MyClass.Resources, document)
-                If Not (.ReadyState = ReadyState.EnuReadyState.ReadyStateComplete) Then
+                If Not (.ReadyState = ReadyState.EnuReadyState.Ok) Then
                     Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                     Return .Self
                 End If
@@ -298,7 +298,7 @@ Partial Class AU3x8605 : Inherits AssignedUnitModel
             ' This check runs last, so it only ever sees a document whose bookmark and shapes
             ' have already passed. Its enum number is separate from AU3x8605_PreTest_Error.
             With isPreTest605Ok(document)
-                If Not (.ReadyState = ReadyState.EnuReadyState.ReadyStateComplete) Then
+                If Not (.ReadyState = ReadyState.EnuReadyState.Ok) Then
                     Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                     Return .Self
                 End If
@@ -341,13 +341,13 @@ Partial Class AU3x8605 : Inherits AssignedUnitModel
             With My.Component.TestComplete.CommonTasks(MyClass.Resources, False)
                 ' Only ReadyStateError closes the files before returning. Any other incomplete
                 ' state returns at once and leaves the files open.
-                If Not (.ReadyState = ReadyState.EnuReadyState.ReadyStateComplete) Then
+                If Not (.ReadyState = ReadyState.EnuReadyState.Ok) Then
                     'En cas d'erreur
-                    If .ReadyState = ReadyState.EnuReadyState.ReadyStateError Then
+                    If .ReadyState = ReadyState.EnuReadyState.Ko Then
                         'Avant de FAIL, Fermer tous les fichiers ouverts
-                        With My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(MyClass.Resources), Paths.ParametersFolder(MyClass.Resources), MyClass.Resources)
+                        With My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(MyClass.Resources), Paths.SourceFolder(MyClass.Resources), MyClass.Resources)
                             'S'il y a une erreur, on la FAIL
-                            If Not (.ReadyState = ReadyState.EnuReadyState.ReadyStateComplete) Then
+                            If Not (.ReadyState = ReadyState.EnuReadyState.Ok) Then
                                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                                 ' If closing the files also fails, its state is returned in
                                 ' place of the common-task error.
@@ -370,7 +370,7 @@ Partial Class AU3x8605 : Inherits AssignedUnitModel
             With My.Component.TestComplete.CloseOtherFiles(MyClass.Resources)
                 ' Returning here skips RestoreUserParameters, the folder sweep and FinalTasks.
                 ' The user settings stay unrestored.
-                If Not (.ReadyState = ReadyState.EnuReadyState.ReadyStateComplete) Then
+                If Not (.ReadyState = ReadyState.EnuReadyState.Ok) Then
                     Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                     Return .Self
                 End If
@@ -386,9 +386,9 @@ Partial Class AU3x8605 : Inherits AssignedUnitModel
             'd'avoir une fenetre qui reste ouverte. Si on avait cette fenetre on ne pourrait 
             'pas lancer une Verification Globale car minibrowser 
             'ne lancerait pas un nouveau jvm pour executer VG
-            With My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(MyClass.Resources), Paths.ParametersFolder(MyClass.Resources), MyClass.Resources)
+            With My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(MyClass.Resources), Paths.SourceFolder(MyClass.Resources), MyClass.Resources)
                 'S'il y a une erreur, on la FAIL
-                If Not (.ReadyState = ReadyState.EnuReadyState.ReadyStateComplete) Then
+                If Not (.ReadyState = ReadyState.EnuReadyState.Ok) Then
                     ' The sweep covers both the working folder and the parameters folder. A
                     ' failure here still returns before FinalTasks.
                     Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
@@ -400,7 +400,7 @@ Partial Class AU3x8605 : Inherits AssignedUnitModel
             ' The final tasks run only after every file has been closed and the settings
             ' restored.
             With My.Component.TestComplete.FinalTasks(MyClass.Resources)
-                If Not (.ReadyState = ReadyState.EnuReadyState.ReadyStateComplete) Then
+                If Not (.ReadyState = ReadyState.EnuReadyState.Ok) Then
                     Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                     Return .Self
                 End If

@@ -94,7 +94,7 @@ Friend Class AU3x8607
             Dim cValidApp As Base.AssignedUnit.ReadyState = cPreInit.IsValidApplication(Me.Resources)
             ' If the application check fails, this returns before the folder is emptied and before
             ' the user parameters are saved, so userParameters stays Nothing.
-            If cValidApp.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.True Then
+            If cValidApp.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' trace me (ne pas modifier le texte)
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return cValidApp
@@ -249,7 +249,7 @@ Friend Class AU3x8607
             Dim curReadyState As Base.AssignedUnit.ReadyState
             ' Préparer l'environnement et vérifications préliminaires
             curReadyState = cPretest.CommonTasks(Me.Resources)
-            If curReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.True Then
+            If curReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' trace me (ne pas modifier le texte)
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return curReadyState
@@ -260,14 +260,14 @@ Friend Class AU3x8607
 
             'verifie que le document est ouvert et l'active
             curReadyState = cPretest.GetDocument(Me.Resources, Me.document, Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Me.Paths)
-            If curReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.True Then
+            If curReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' trace me (ne pas modifier le texte)
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return curReadyState
             End If
             'verifie si le document et vide ==>false sinon true
             curReadyState = cPretest.IsDocumentActive(Me.Resources, Me.document)
-            If curReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.True Then
+            If curReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' trace me (ne pas modifier le texte)
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return curReadyState
@@ -275,7 +275,7 @@ Friend Class AU3x8607
 
             'verifie la vue inportante
             curReadyState = cPretest.ViewIncorrect(Me.Resources)
-            If curReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.True Then
+            If curReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' trace me (ne pas modifier le texte)
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return curReadyState
@@ -283,7 +283,7 @@ Friend Class AU3x8607
 
             ' Vérifier la présence de signets
             curReadyState = cPretest.BookmarkExists(Me.Resources, Me.document, New String() {"e01", "s01", "s02"})
-            If curReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.True Then
+            If curReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' trace me (ne pas modifier le texte)
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return curReadyState
@@ -328,11 +328,11 @@ Friend Class AU3x8607
             ' A state that is not True ends the phase here, without restoring any parameters. Only
             ' a False state also closes the files in the working folders first. If that closing
             ' fails, its own state is returned instead.
-            If currentReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.True Then
-                If currentReadyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.False Then
+            If currentReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If currentReadyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim readyStateCloseAllFile As Base.AssignedUnit.ReadyState
                     readyStateCloseAllFile = cTestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths(Me.Resources, False), Me.Resources)
-                    If readyStateCloseAllFile.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.True Then
+                    If readyStateCloseAllFile.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         ' trace me (ne pas modifier le texte)
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return readyStateCloseAllFile
@@ -354,7 +354,7 @@ Friend Class AU3x8607
 
             ' If other files cannot be closed, this returns before RestoreUserParameters, so the
             ' user's parameters are not restored.
-            If currentReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.True Then
+            If currentReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' trace me (ne pas modifier le texte)
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return currentReadyState
@@ -363,14 +363,14 @@ Friend Class AU3x8607
             cTestComplete.RestoreUserParameters(Me.userParameters)
             '  Fermer tous les fichiers contenu dans les dossiers mediaplus
             currentReadyState = cTestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths(Me.Resources, False), Me.Resources)
-            If currentReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.True Then
+            If currentReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' trace me (ne pas modifier le texte)
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return currentReadyState
             End If
             currentReadyState = cTestComplete.FinalTasks(Me.Resources)
 
-            If currentReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.True Then
+            If currentReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' trace me (ne pas modifier le texte)
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return currentReadyState

@@ -1,4 +1,4 @@
-Imports TelbeFen.Mediaplus.Components.Office.V2016.Word.My.Component
+Imports TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.My.Component
 Imports TelbeFen.Mediaplus.Components.Office.V2016.Word.Component
 
 Imports TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.Tools
@@ -83,24 +83,22 @@ Partial Friend Class AU3x8608
         ' Every exit path calls FinTrace once, so each DebutTrace has a matching end trace.
         Tools.TraceHelp.DebutTrace(Me.GetType.ToString, "PreInit")
         Try
-            With My.Component.PreInit
-                Dim oReadyState As AssignedUnit.ReadyState = .IsValidApplication(Resources)
+                Dim oReadyState As AssignedUnit.ReadyState = My.Component.PreInit.IsValidApplication(Resources)
                 ' When the application is not valid, the step returns early and userParameters
                 ' is never assigned. Init and TestComplete both rely on it later.
-                If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                     Return oReadyState
                 End If
 
                 ' Videdage du dossier de travail
-                TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileSystem.EmptyTheFolder(Paths.SourceFilePath(Resources, False))
+                TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileSystem.EmptyTheFolder(Paths.SourceFolder(Resources, False))
 
                 ' Exécution des tâches communes à l'ensemble des points de contrôle
-                .CommonTasks(Resources.ApplicationProcessName, Resources, Nothing)
+                My.Component.PreInit.CommonTasks(Resources.ApplicationProcessName, Resources, Nothing)
 
                 ' Sauvegarde du paramétrage de l'application
-                userParameters = .SaveUserParameters(Resources)
-            End With
+                userParameters = My.Component.PreInit.SaveUserParameters(Resources)
         Catch resultException As TelbeFen.Common.Exceptions.WindowsApplicationException
             ' An exception that is already a WindowsApplicationException is rethrown
             ' unchanged, keeping its own error number. Any other exception is wrapped with
@@ -212,10 +210,9 @@ Partial Friend Class AU3x8608
         Try
             Dim oReadyState As AssignedUnit.ReadyState
             ' Pour chaque test à réaliser
-            With My.Component.PreTest
                 ' Exécution des vérifications communes à l'ensemble des points de contrôle
-                oReadyState = .CommonTasks(Resources, False)
-                If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                oReadyState = My.Component.PreTest.CommonTasks(Resources, False)
+                If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                     Return oReadyState
                 End If
@@ -227,15 +224,15 @@ Partial Friend Class AU3x8608
                 ApplicationManager.Activate()
 
                 ' Recupération du document
-                oReadyState = .GetDocument(Resources, Me.document, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-                If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                oReadyState = My.Component.PreTest.GetDocument(Resources, Me.document, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
+                If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                     Return oReadyState
                 End If
 
                 ' Activer le document
-                oReadyState = .IsDocumentActive(Resources, Me.document)
-                If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                oReadyState = My.Component.PreTest.IsDocumentActive(Resources, Me.document)
+                If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                     Return oReadyState
                 End If
@@ -245,8 +242,8 @@ Partial Friend Class AU3x8608
                 '---------------------------------------------------------------------------
 
                 ' Controle que la vue n'est pas en mode page large
-                oReadyState = .ViewIncorrect(Resources)
-                If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                oReadyState = My.Component.PreTest.ViewIncorrect(Resources)
+                If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                     Return oReadyState
                 End If
@@ -254,8 +251,8 @@ Partial Friend Class AU3x8608
                 '-----------------------------------------------------------------------------
                 ' Les signets
                 '-----------------------------------------------------------------------------
-                oReadyState = .BookmarkExists(Resources, Me.document, New String() {"e01", "s01"})
-                If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                oReadyState = My.Component.PreTest.BookmarkExists(Resources, Me.document, New String() {"e01", "s01"})
+                If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                     Return oReadyState
                 End If
@@ -263,11 +260,10 @@ Partial Friend Class AU3x8608
                 ' This runs last, so it is reached only after the document, view and bookmark
                 ' checks have all passed.
                 oReadyState = isPreTest608Ok(Me.document)
-                If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                     Return oReadyState
                 End If
-            End With
         Catch resultException As TelbeFen.Common.Exceptions.WindowsApplicationException
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw
@@ -291,22 +287,21 @@ Partial Friend Class AU3x8608
     Public Overrides Function TestComplete() As AssignedUnit.ReadyState
         Tools.TraceHelp.DebutTrace(Me.GetType.ToString, "TestComplete")
         Try
-            With My.Component.TestComplete
                 Dim oReadyState As AssignedUnit.ReadyState
 
                 ' Exécution des tâches communes à l'ensemble des points de contrôle
-                oReadyState = .CommonTasks(Resources, False)
+                oReadyState = My.Component.TestComplete.CommonTasks(Resources, False)
                 ' Only Ready falls through to the close and restore sequence below. NotReady
                 ' closes every open file in the application folders, then returns the original
                 ' NotReady state even when that close succeeds. Any other state is returned at
                 ' once with no cleanup.
                 Select Case oReadyState.ReadyState
-                    Case AssignedUnit.ReadyState.EnuReadyState.Ready
+                    Case AssignedUnit.ReadyState.EnuReadyState.Ok
                         ' Si le document est ouvert, il suffit de le fermer sans sauvegarder pour ne pas perdre les traces
-                    Case AssignedUnit.ReadyState.EnuReadyState.NotReady
+                    Case AssignedUnit.ReadyState.EnuReadyState.Ko
                         ' Si le document n'est pas ouvert, on ferme tous les fichiers ouverts des dossiers de l'application
-                        Dim oCloseReadyState As AssignedUnit.ReadyState = .CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFilePath(Resources, False), Resources)
-                        If oCloseReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                        Dim oCloseReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFolder(Resources, False), Resources)
+                        If oCloseReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                             Return oCloseReadyState
                         End If
@@ -321,14 +316,14 @@ Partial Friend Class AU3x8608
                 ' Fermeture du document
                 '---------------------------------------------------------------------------
                 ' Annulation du paramétrage du document
-                .RestoreParamDocument(userParameters)
+                My.Component.TestComplete.RestoreParamDocument(userParameters)
 
                 ' Fermer le document sans sauvegarder
-                .CloseWorkingFile(Resources, 1)
+                My.Component.TestComplete.CloseWorkingFile(Resources, 1)
 
                 ' Fermer tous les autres fichiers ouverts
-                oReadyState = .CloseOtherFiles(Resources)
-                If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                oReadyState = My.Component.TestComplete.CloseOtherFiles(Resources)
+                If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                     Return oReadyState
                 End If
@@ -337,23 +332,22 @@ Partial Friend Class AU3x8608
                 ' Restauration de l'environnement
                 '---------------------------------------------------------------------------
                 ' Annulation du paramétrage de l'application
-                .RestoreUserParameters(userParameters)
+                My.Component.TestComplete.RestoreUserParameters(userParameters)
 
                 ' Fermer tous les fichiers ouverts des dossiers de l'application
-                oReadyState = .CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFilePath(Resources, False), Resources)
-                If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                oReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFolder(Resources, False), Resources)
+                If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                     Return oReadyState
                 End If
 
                 ' On success, the base class result is returned only after all closes and
                 ' FinalTasks report Ready.
-                oReadyState = .FinalTasks(Resources)
-                If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                oReadyState = My.Component.TestComplete.FinalTasks(Resources)
+                If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                     Return oReadyState
                 End If
-            End With
         Catch resultException As TelbeFen.Common.Exceptions.WindowsApplicationException
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw

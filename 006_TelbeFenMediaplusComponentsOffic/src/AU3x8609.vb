@@ -30,7 +30,7 @@ Partial Friend Class AU3x8609
 	''' Set by Init when the working copy is opened. PreTest then checks this same instance. It
 	''' stays Nothing if Init failed before the Open call.
 	''' </summary>
-	Private document As word.Document = Nothing
+	Private document As Microsoft.Office.Interop.Word.Document = Nothing
 
 #Region " Enumerations "
 
@@ -113,7 +113,7 @@ Partial Friend Class AU3x8609
 			'=========================================
 			reponse = My.Component.PreInit.IsValidApplication(resources)
 
-			If reponse.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If reponse.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				'Sortie anticipée 
 				'Sortie avant la fin traçée
 				TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
@@ -260,7 +260,7 @@ Partial Friend Class AU3x8609
 	''' <remarks>Traitements spécifiques réalisés</remarks>
 	Public Overrides Function InitComplete() As AssignedUnit.ReadyState
 
-		Dim objWindow As word.Window
+		Dim objWindow As Microsoft.Office.Interop.Word.Window
 
 		TraceHelp.DebutTrace(Me.GetType.ToString(), "InitComplete")
 
@@ -320,7 +320,7 @@ Partial Friend Class AU3x8609
 
 			reponse = My.Component.PreTest.CommonTasks(resources, False)
 
-			If reponse.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If reponse.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				'Sortie anticipée 
 				'Sortie avant la fin traçée
 				TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
@@ -347,7 +347,7 @@ Partial Friend Class AU3x8609
 
 			' The working file path here is built from the same resource key as in Init. If the
 			' two keys differ, the document is not recognised.
-			If reponse.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If reponse.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				'Sortie anticipée 
 				'Sortie avant la fin traçée
 				TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
@@ -357,14 +357,14 @@ Partial Friend Class AU3x8609
 			'Controle qu'il y a bien un document et active.
 			'=========================================
 			'Pour contrôler que le document est actif
-			' Evalue la variable Word.Document.Name
+			' Evalue la variable Microsoft.Office.Interop.Word.Document.Name
 			' Si le document est pas actif sort du programme avec un message utilisateur
 			'La variable Resources est définie dans la classe mère (plugin)
 			'=========================================
 
 			reponse = My.Component.PreTest.IsDocumentActive(resources, document)
 
-			If reponse.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If reponse.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				'Sortie anticipée 
 				'Sortie avant la fin traçée
 				TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
@@ -377,7 +377,7 @@ Partial Friend Class AU3x8609
 			'=========================================
 			reponse = My.Component.PreTest.ViewIncorrect(resources)
 
-			If reponse.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If reponse.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				'Sortie anticipée 
 				'Sortie avant la fin traçée
 				TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
@@ -394,7 +394,7 @@ Partial Friend Class AU3x8609
 
 			' Both bookmarks "e01" and "s01" are required. The figure check below runs only once
 			' they exist.
-			If reponse.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If reponse.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				'Sortie anticipée 
 				'Sortie avant la fin traçée
 				TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
@@ -406,7 +406,7 @@ Partial Friend Class AU3x8609
 
 			reponse = isPreTest609Ok(document)
 
-			If reponse.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If reponse.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				'Sortie anticipée 
 				'Sortie avant la fin traçée
 				TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
@@ -439,7 +439,7 @@ Partial Friend Class AU3x8609
 
 	''' <summary>Fonction pour vérifier la distance entre le texte et le graphique</summary>
 	''' <remarks>Traitements spécifiques réalisés</remarks>
-	Private Function isCorrectDistance(ByVal shape As word.Shape) As Boolean
+	Private Function isCorrectDistance(ByVal shape As Microsoft.Office.Interop.Word.Shape) As Boolean
 
 		Dim DistanceRef As Single = 0
 
@@ -449,7 +449,7 @@ Partial Friend Class AU3x8609
 
 			' The reference value depends on the unit set in Word's options: 14.2 when centimeters
 			' are selected, 14.4 for any other unit.
-			If My.Component.ApplicationManager.Application.Options.MeasurementUnit = word.WdMeasurementUnits.wdCentimeters Then
+			If My.Component.ApplicationManager.Application.Options.MeasurementUnit = Microsoft.Office.Interop.Word.WdMeasurementUnits.wdCentimeters Then
 				DistanceRef = Convert.ToSingle(14.2)
 			Else
 				DistanceRef = Convert.ToSingle(14.4)
@@ -506,8 +506,8 @@ Partial Friend Class AU3x8609
 
 			reponse = My.Component.TestComplete.CommonTasks(resources, False)
 
-			If reponse.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
-				If reponse.ReadyState = AssignedUnit.ReadyState.EnuReadyState.FalseStop Then
+			If reponse.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+				If reponse.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
 
 					'=========================================
 					'Pour la sauvegarde de la position de la fenêtre (Cf. : Component.Instance.TestComplete)
@@ -521,7 +521,7 @@ Partial Friend Class AU3x8609
 					' one. Any other non-Ready state returns without closing anything.
 					reponseClose = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(resources), Paths(resources, False), resources)
 
-					If reponseClose.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+					If reponseClose.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 						TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
 						Return reponseClose
 					End If
@@ -546,7 +546,7 @@ Partial Friend Class AU3x8609
 
 			reponse = My.Component.TestComplete.CloseOtherFiles(resources)
 
-			If reponse.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If reponse.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
 				Return reponse
 			End If
@@ -567,7 +567,7 @@ Partial Friend Class AU3x8609
 
 			reponse = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(resources), Paths(resources, False), resources)
 
-			If reponse.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If reponse.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
 				Return reponse
 			End If
@@ -581,7 +581,7 @@ Partial Friend Class AU3x8609
 
 			reponse = My.Component.TestComplete.FinalTasks(resources)
 
-			If reponse.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If reponse.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				'Sortie anticipée 
 				'Sortie avant la fin traçée
 				TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")

@@ -74,7 +74,7 @@ Partial Friend Class AU3x8610
 
             Dim ReadyState As Base.AssignedUnit.ReadyState
             ReadyState = My.Component.PreInit.IsValidApplication(Resources)
-            If ReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If ReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return ReadyState
             End If
@@ -158,7 +158,7 @@ Partial Friend Class AU3x8610
             ' Reordering them changes which message the learner sees when several conditions
             ' fail.
             ReadyState = My.Component.PreTest.CommonTasks(Resources, False)
-            If ReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If ReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return ReadyState
             End If
@@ -168,32 +168,32 @@ Partial Friend Class AU3x8610
             My.Component.ApplicationManager.Activate()
 
             ReadyState = My.Component.PreTest.GetDocument(Resources, document, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If ReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If ReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return ReadyState
             End If
 
             ReadyState = My.Component.PreTest.IsDocumentActive(Resources, document)
-            If ReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If ReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return ReadyState
             End If
 
             ReadyState = My.Component.PreTest.ViewIncorrect(Resources)
-            If ReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If ReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return ReadyState
             End If
 
             ' Both bookmarks must be present for grading to go ahead.
             ReadyState = My.Component.PreTest.BookmarkExists(Resources, document, New String() {"e01", "s01"})
-            If ReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If ReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return ReadyState
             End If
 
             ReadyState = My.Component.PreTest.hasShapesOk(Resources, document)
-            If ReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If ReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return ReadyState
             End If
@@ -201,7 +201,7 @@ Partial Friend Class AU3x8610
             ' This is the last check, run only after the common document and shape checks have
             ' passed.
             ReadyState = isPreTest610Ok(document, picture)
-            If ReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If ReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return ReadyState
             End If
@@ -240,14 +240,14 @@ Partial Friend Class AU3x8610
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_SRF")
-                Return New Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.IsReady)
+                Return New Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             If (oShapes.Count + oFieldList.Count) > 1 Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
-                Return New Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.IsReady)
+                Return New Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             My.Component.ApplicationManager.Application.ActiveWindow.View.ShowFieldCodes = False
@@ -261,7 +261,7 @@ Partial Friend Class AU3x8610
                     result.Score = 0
                     result.Message = Resources.GetStringValue("Html_Response_C")
                     TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_C")
-                    Return New Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.IsReady)
+                    Return New Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
 
                 ' A bare number with no caption text is refused. For example, "1" followed by
@@ -270,7 +270,7 @@ Partial Friend Class AU3x8610
                     result.Score = 0
                     result.Message = Resources.GetStringValue("Html_Response_D")
                     TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_D")
-                    Return New Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.IsReady)
+                    Return New Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
 
                 ' The shape's top edge must be at or below the picture's bottom edge, both in
@@ -281,7 +281,7 @@ Partial Friend Class AU3x8610
                     result.Score = 0
                     result.Message = Resources.GetStringValue("Html_Response_E")
                     TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_E")
-                    Return New Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.IsReady)
+                    Return New Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
 
             End If
@@ -295,14 +295,14 @@ Partial Friend Class AU3x8610
                         result.Score = 0
                         result.Message = Resources.GetStringValue("Html_Response_C")
                         TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_C")
-                        Return New Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.IsReady)
+                        Return New Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                     End If
 
                     If oFieldList(0).Result.Sentences(1).Text.Trim() = "1" Then
                         result.Score = 0
                         result.Message = Resources.GetStringValue("Html_Response_D")
                         TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_D")
-                        Return New Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.IsReady)
+                        Return New Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                     End If
                 End If
 
@@ -311,7 +311,7 @@ Partial Friend Class AU3x8610
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_E")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_E")
-                Return New Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.IsReady)
+                Return New Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Full score is reached only through the shape branch, with one shape and no field
@@ -345,7 +345,7 @@ Partial Friend Class AU3x8610
         End Try
 
         TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
-        Return New Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.IsReady)
+        Return New Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As Base.AssignedUnit.ReadyState
@@ -355,12 +355,12 @@ Partial Friend Class AU3x8610
         Try
 
             ReadyState = My.Component.TestComplete.CommonTasks(Resources, False)
-            If ReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If ReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On IsFinish the working files are still closed before returning. If that
                 ' cleanup fails, its own state is returned instead of IsFinish.
-                If ReadyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.IsFinish Then
+                If ReadyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim FlagReadyState As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources), Resources)
-                    If FlagReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+                    If FlagReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return FlagReadyState
                     End If
@@ -376,7 +376,7 @@ Partial Friend Class AU3x8610
             My.Component.TestComplete.CloseWorkingFile(Resources, 1)
 
             ReadyState = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If ReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If ReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return ReadyState
             End If
@@ -387,13 +387,13 @@ Partial Friend Class AU3x8610
             My.Component.TestComplete.RestoreUserParameters(userParameters)
 
             ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources), Resources)
-            If ReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If ReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return ReadyState
             End If
 
             ReadyState = My.Component.TestComplete.FinalTasks(Resources)
-            If ReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If ReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return ReadyState
             End If

@@ -95,7 +95,7 @@ Friend Class AU3x8611
             Dim state As ReadyState = My.Component.PreInit.IsValidApplication(Resources)
             ' Returns early without emptying the folder, saving settings or calling the base
             ' class, so nothing is changed when the application is not valid.
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return state
             End If
@@ -186,30 +186,30 @@ Friend Class AU3x8611
             ' application is activated before the document is looked up, and the document must
             ' be found and active before the view and the bookmark are checked.
             Dim state As ReadyState = My.Component.PreTest.CommonTasks(Resources, False)
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return state
             End If
             My.Component.ApplicationManager.Activate()
             state = My.Component.PreTest.GetDocument(Resources, document, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return state
             End If
             state = My.Component.PreTest.IsDocumentActive(Resources, document)
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return state
             End If
             state = My.Component.PreTest.ViewIncorrect(Resources)
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return state
             End If
             ' The working document must contain the bookmark "e01". This check runs last, so
             ' it only runs against the confirmed, active working document.
             state = My.Component.PreTest.BookmarkExists(Resources, document, New String() {"e01"})
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return state
             End If
@@ -231,13 +231,13 @@ Friend Class AU3x8611
         TraceHelp.DebutTrace(Me.GetType().ToString(), "TestComplete")
         Try
             Dim state As ReadyState = My.Component.TestComplete.CommonTasks(Resources, False)
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' Only a NotReady result closes the files in the exercise folders before
                 ' returning. Other non-Ready states return at once. If the closing itself
                 ' fails, its state is returned instead of the original one.
-                If state.ReadyState = ReadyState.EnuReadyState.NotReady Then
+                If state.ReadyState = ReadyState.EnuReadyState.Ko Then
                     Dim closeState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
-                    If closeState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+                    If closeState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return closeState
                     End If
@@ -251,18 +251,18 @@ Friend Class AU3x8611
             My.Component.TestComplete.RestoreParamDocument(userParameters)
             My.Component.TestComplete.CloseWorkingFile(Resources, 1)
             state = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return state
             End If
             My.Component.TestComplete.RestoreUserParameters(userParameters)
             state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return state
             End If
             state = My.Component.TestComplete.FinalTasks(Resources)
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return state
             End If

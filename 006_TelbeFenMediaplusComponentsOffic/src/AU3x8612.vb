@@ -353,7 +353,7 @@ Friend Class AU3x8612
                 ' closing anything.
                 If oReadyState.ReadyState = 0 Then
                     Dim oCloseReadyState As Client.Plugin.Base.AssignedUnit.ReadyState
-                    oCloseReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFilePath, Resources)
+                    oCloseReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
                     If oCloseReadyState.ReadyState <> 1 Then
                         Call Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                         Return oCloseReadyState
@@ -382,7 +382,7 @@ Friend Class AU3x8612
 
             ' On the normal path, files left open in the working and source folders are closed
             ' only after the user settings have been restored.
-            oReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFilePath, Resources)
+            oReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
             If oReadyState.ReadyState <> 1 Then
                 Call Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return oReadyState

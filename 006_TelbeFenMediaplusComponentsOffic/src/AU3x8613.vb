@@ -100,14 +100,14 @@ Class AU3x8613
             ' Nothing.
             Dim ready As Implementation.AssignedUnit.ReadyState = My.Component.PreInit.IsValidApplication(Me.Resources)
 
-            If ready.ReadyState <> Implementation.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If ready.ReadyState <> Implementation.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return ready
             End If
 
             ' Every run deletes all content of the source folder, before the common tasks and
             ' before the user parameters are saved.
-            Component.FileSystem.EmptyTheFolder(path:=Me.Paths.SourceFolder(Me.Resources))
+            Client.Plugin.Base.Component.FileSystem.EmptyTheFolder(folder:=Me.Paths.SourceFolder(Me.Resources))
 
             'Appel des taches communes
             Dim processName As String = Me.Resources.ApplicationProcessName
@@ -162,10 +162,10 @@ Class AU3x8613
         Tools.TraceHelp.DebutTrace(Me.GetType.ToString, "Init")
 
         ' Declared outside the Try so the Finally block can reach it.
-        Dim fileInfo As Component.FileInfos
+        Dim fileInfo As Client.Plugin.Base.Component.FileInfos
         Try
             ' Copy files from Source folder in Working folder
-            Dim foldersInfo As New Component.FolderInfos
+            Dim foldersInfo As New Client.Plugin.Base.Component.FolderInfos
             With foldersInfo
                 .SourceFolder = Me.Paths.SourceFilePath
                 .DestinationFolder = Me.Paths.WorkingFolder(Me.Resources)
@@ -174,11 +174,11 @@ Class AU3x8613
             ' Two source/destination pairs are read from the resource keys ending in _1 and
             ' _2, then copied into the working folder in a single FileCopy call. Only the file
             ' named by File_DestinationName_1 is opened afterwards.
-            fileInfo = New Component.FileInfos(sourceFile:=Me.Resources.GetStringValue("File_SourceName_1"), destinationFileName:=Me.Resources.GetStringValue("File_DestinationName_1"))
-            foldersInfo.FileInfosList.Add(value:=fileInfo)
-            fileInfo = New Component.FileInfos(sourceFile:=Me.Resources.GetStringValue("File_SourceName_2"), destinationFileName:=Me.Resources.GetStringValue("File_DestinationName_2"))
-            foldersInfo.FileInfosList.Add(value:=fileInfo)
-            Component.FileSystem.FileCopy(folderInfos:=foldersInfo)
+            fileInfo = New Client.Plugin.Base.Component.FileInfos(sourceName:=Me.Resources.GetStringValue("File_SourceName_1"), destinationName:=Me.Resources.GetStringValue("File_DestinationName_1"))
+            foldersInfo.FileInfosList.Add(item:=fileInfo)
+            fileInfo = New Client.Plugin.Base.Component.FileInfos(sourceName:=Me.Resources.GetStringValue("File_SourceName_2"), destinationName:=Me.Resources.GetStringValue("File_DestinationName_2"))
+            foldersInfo.FileInfosList.Add(item:=fileInfo)
+            Client.Plugin.Base.Component.FileSystem.FileCopy(folderInfos:=foldersInfo)
             ' Open File
             With Me
                 ' Opens the copy in the working folder, never the source file. PreTest builds
@@ -191,13 +191,13 @@ Class AU3x8613
             Me.document.Activate()
 
             ' Manage the "View"
-            My.Component.Init.ManageInitialView(paths:=Me.Paths)
+            My.Component.Init.ManageInitialView(path:=Me.Paths)
 
             ' Save Parameters in document
             My.Component.Init.SaveParamDocument(userParameters:=Me.userParameters)
 
             ' Runs last, after the view is set and the parameters are saved in the document.
-            My.Component.Init.FinalTasks(resources:=Me.Resources, paths:=Me.Paths)
+            My.Component.Init.FinalTasks(resources:=Me.Resources, path:=Me.Paths)
 
         Catch ex As WindowsApplicationException
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Init")
@@ -294,7 +294,7 @@ Class AU3x8613
             ' The checks run in a fixed order. The first non-OK state is returned, and the
             ' checks after it are skipped.
             Dim readyState As Implementation.AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks(Me.Resources)
-            If readyState.ReadyState <> Implementation.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If readyState.ReadyState <> Implementation.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
@@ -307,19 +307,19 @@ Class AU3x8613
             readyState = My.Component.PreTest.GetDocument(Me.Resources, Me.document, Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Me.Paths)
             ' GetDocument gets the document opened in Init and the same working path, so it
             ' can compare the two.
-            If readyState.ReadyState <> Implementation.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If readyState.ReadyState <> Implementation.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
 
             readyState = My.Component.PreTest.IsDocumentActive(Me.Resources, Me.document)
-            If readyState.ReadyState <> Implementation.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If readyState.ReadyState <> Implementation.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
 
             readyState = My.Component.PreTest.ViewIncorrect(Me.Resources)
-            If readyState.ReadyState <> Implementation.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If readyState.ReadyState <> Implementation.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
@@ -327,7 +327,7 @@ Class AU3x8613
             'Test on the bookmarks
             readyState = My.Component.PreTest.BookmarkExists(Me.Resources, Me.document, New String() {"e01", "t01"})
             ' Both e01 and t01 must exist. t01 is the bookmark InitComplete jumps to.
-            If readyState.ReadyState <> Implementation.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If readyState.ReadyState <> Implementation.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
@@ -357,12 +357,12 @@ Class AU3x8613
         Try
             Dim readyState As Implementation.AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Resources:=Me.Resources)
 
-            If readyState.ReadyState <> Implementation.AssignedUnit.ReadyState.EnuReadyState.OK Then
-                If readyState.ReadyState = Implementation.AssignedUnit.ReadyState.EnuReadyState.BREAK Then
+            If readyState.ReadyState <> Implementation.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If readyState.ReadyState = Implementation.AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     ' When this cleanup fails, its own state is returned in place of the BREAK
                     ' state.
-                    Dim errorTestComplete As Implementation.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(workingFolder:=Me.Paths.WorkingFolder(Me.Resources), sourceFolder:=Me.Paths.SourceFolder(Me.Resources), resources:=Me.Resources)
-                    If errorTestComplete.ReadyState <> Implementation.AssignedUnit.ReadyState.EnuReadyState.OK Then
+                    Dim errorTestComplete As Implementation.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(sPathWorkingfile:=Me.Paths.WorkingFolder(Me.Resources), sPathTemplateFile:=Me.Paths.SourceFolder(Me.Resources), resources:=Me.Resources)
+                    If errorTestComplete.ReadyState <> Implementation.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return errorTestComplete
                     End If
@@ -386,30 +386,30 @@ Class AU3x8613
             readyState = My.Component.TestComplete.CloseOtherFiles(resources:=Me.Resources)
             ' A non-OK state here returns before the user parameters are restored and before
             ' the files in the working and source folders are closed.
-            If readyState.ReadyState <> Implementation.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If readyState.ReadyState <> Implementation.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return readyState
             End If
 
             ' This routine restores the user parameters saved if preference ResDisplayAlert or ResTrackChanges
             ' And , it deletes the lock file jalralor if it is necessary
-            My.Component.TestComplete.RestoreUserParameters(parameters:=Me.userParameters)
+            My.Component.TestComplete.RestoreUserParameters(userParameters:=Me.userParameters)
 
             ' This private routine closes all MS-Office files open with extensions are defined in preference "CloserFile"
             ' After that, it deletes the lock files jalralor absent of Jalralor Working and Source folders
             ' For that, it save the files paths after Init and after Test in working directory, the file SaveFolder.TXT and SaveFolderPostTest.TXT
             ' We waits and close the file depend of preference OpenByJalralorFILE
-            readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(workingFolder:=Me.Paths.WorkingFolder(Me.Resources), sourceFolder:=Me.Paths.SourceFolder(Me.Resources), resources:=Me.Resources)
+            readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(sPathWorkingfile:=Me.Paths.WorkingFolder(Me.Resources), sPathTemplateFile:=Me.Paths.SourceFolder(Me.Resources), resources:=Me.Resources)
             ' Has to run after RestoreUserParameters and CloseOtherFiles. A failure here skips
             ' FinalTasks.
-            If readyState.ReadyState <> Implementation.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If readyState.ReadyState <> Implementation.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return readyState
             End If
 
             ' This routine call the Final tasks by default
             readyState = My.Component.TestComplete.FinalTasks(resources:=Me.Resources)
-            If readyState.ReadyState <> Implementation.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If readyState.ReadyState <> Implementation.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return readyState
             End If

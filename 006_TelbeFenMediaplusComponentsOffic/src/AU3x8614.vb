@@ -55,7 +55,7 @@ Friend Class AU3x8614
 			' which leaves userParameters unset.
 			Dim initReturnValue As ReadyState = My.Component.PreInit.IsValidApplication(Resources)
 
-			If initReturnValue.ReadyState <> EnuReadyState.Ready Then
+			If initReturnValue.ReadyState <> EnuReadyState.Ok Then
 				FinTrace(Me.GetType.ToString, "PreInit")
 				Return initReturnValue
 			End If
@@ -182,7 +182,7 @@ Friend Class AU3x8614
 			' checks are skipped, so the order decides which problem the user sees.
 			Dim returnValue As ReadyState = My.Component.PreTest.CommonTasks(Resources, False)
 
-			If returnValue.ReadyState <> EnuReadyState.Ready Then
+			If returnValue.ReadyState <> EnuReadyState.Ok Then
 				FinTrace(Me.GetType.ToString, "PreTest")
 				Return returnValue
 			End If
@@ -191,28 +191,28 @@ Friend Class AU3x8614
 
 			'REM permet de récupérer le document de travail et le charge
 			returnValue = My.Component.PreTest.GetDocument(Resources, document, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-			If returnValue.ReadyState <> EnuReadyState.Ready Then
+			If returnValue.ReadyState <> EnuReadyState.Ok Then
 				FinTrace(Me.GetType.ToString, "PreTest")
 				Return returnValue
 			End If
 
 			REM Le document de travail est-il actif ?
 			returnValue = My.Component.PreTest.IsDocumentActive(Resources, document)
-			If returnValue.ReadyState <> EnuReadyState.Ready Then
+			If returnValue.ReadyState <> EnuReadyState.Ok Then
 				FinTrace(Me.GetType.ToString, "PreTest")
 				Return returnValue
 			End If
 
 			REM La vue normale du document de travail est-elle active ?
 			returnValue = My.Component.PreTest.ViewIncorrect(Resources)
-			If returnValue.ReadyState <> EnuReadyState.Ready Then
+			If returnValue.ReadyState <> EnuReadyState.Ok Then
 				FinTrace(Me.GetType.ToString, "PreTest")
 				Return returnValue
 			End If
 
 			REM les signets t01 et e01 sont-ils bien présents et uniques dans le document de travail
 			returnValue = My.Component.PreTest.BookmarkExists(Resources, document, New String() {"e01", "t01"})
-			If returnValue.ReadyState <> EnuReadyState.Ready Then
+			If returnValue.ReadyState <> EnuReadyState.Ok Then
 				FinTrace(Me.GetType.ToString, "PreTest")
 				Return returnValue
 			End If
@@ -239,10 +239,10 @@ Friend Class AU3x8614
 			' returning. Any other non-Ready result returns with the files left open. If the
 			' closing fails, its result is returned instead of the original one.
 			Dim returnValue As ReadyState = My.Component.TestComplete.CommonTasks(Resources, False)
-			If returnValue.ReadyState <> EnuReadyState.Ready Then
-				If returnValue.ReadyState = EnuReadyState.ReadyWithComment Then
+			If returnValue.ReadyState <> EnuReadyState.Ok Then
+				If returnValue.ReadyState = EnuReadyState.Ko Then
 					Dim closeReturnValue As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
-					If closeReturnValue.ReadyState <> EnuReadyState.Ready Then
+					If closeReturnValue.ReadyState <> EnuReadyState.Ok Then
 						FinTrace(Me.GetType.ToString, "TestComplete")
 						Return closeReturnValue
 					End If
@@ -260,7 +260,7 @@ Friend Class AU3x8614
 
 			'REM Ferme les fichiers ouverts différents du fichier de travail
 			returnValue = My.Component.TestComplete.CloseOtherFiles(Resources)
-			If returnValue.ReadyState <> EnuReadyState.Ready Then
+			If returnValue.ReadyState <> EnuReadyState.Ok Then
 				FinTrace(Me.GetType.ToString, "TestComplete")
 				Return returnValue
 			End If
@@ -270,14 +270,14 @@ Friend Class AU3x8614
 
 			'REM Ferme les fichiers de l'application préalablement ouverts dans les répertoires de travail
 			returnValue = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
-			If returnValue.ReadyState <> EnuReadyState.Ready Then
+			If returnValue.ReadyState <> EnuReadyState.Ok Then
 				FinTrace(Me.GetType.ToString, "TestComplete")
 				Return returnValue
 			End If
 
 			' The final tasks run only when every close step has returned Ready.
 			returnValue = My.Component.TestComplete.FinalTasks(Resources)
-			If returnValue.ReadyState <> EnuReadyState.Ready Then
+			If returnValue.ReadyState <> EnuReadyState.Ok Then
 				FinTrace(Me.GetType.ToString, "TestComplete")
 				Return returnValue
 			End If

@@ -343,7 +343,7 @@ Friend Class AU3x8701
     ''' Returns the first entry in the attached template whose type name and entry name both match
     ''' the resources, ignoring case. Returns Nothing when none matches.
     ''' </summary>
-    Private Function GetBuildingBlockEntry(document As Microsoft.Office.Interop.Word.Document, oResources As ResourceManager) As Microsoft.Office.Interop.Word.BuildingBlock
+    Private Function GetBuildingBlockEntry(document As Microsoft.Office.Interop.Word.Document, oResources As V1.ResourceManager) As Microsoft.Office.Interop.Word.BuildingBlock
         Dim oBuildingBlock As Microsoft.Office.Interop.Word.BuildingBlock = Nothing
         Dim iCounter As Integer
 

@@ -96,7 +96,7 @@ Friend Class AU3x8702
 
             '*** Si l'application Word n'est pas en état valide, on arrive pas à suivre..
             Dim state As Base.AssignedUnit.ReadyState = My.Component.PreInit.IsValidApplication(Me.Resources)
-            If state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 '*** En cas d'erreur 
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
@@ -107,7 +107,7 @@ Friend Class AU3x8702
 
 
             '*** Libération des fichiers dans le répertoire AU
-            Base.Component.FileSystem.EmptyTheFolder(Me.Paths.AUWorkSpacePath(Me.Resources, False))
+            Base.Component.FileSystem.EmptyTheFolder(Me.Paths.SourceFolder(Me.Resources, False))
 
             '*** Exécute les traitements communs 
             My.Component.PreInit.CommonTasks(Me.Resources.ApplicationProcessName, Me.Resources)
@@ -198,7 +198,7 @@ Friend Class AU3x8702
 
             '*** Execute les traitements communs 
             Dim state As Base.AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks(Me.Resources, False)
-            If state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return state
             End If
 
@@ -207,35 +207,35 @@ Friend Class AU3x8702
 
             '*** Verifie que le fichier paginé est ouvert 
             state = My.Component.PreTest.GetDocument(Me.Resources, Me.document, Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Me.Paths)
-            If state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
             '*** Vérifie que le template est en cours 
-            state = My.Component.PreTest.hasTemplate(Me.Paths.AUWorkSpacePath(Me.Resources, False), Me.Resources.GetStringValue("File_DestinationName_2"), Me.Resources)
-            If state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            state = My.Component.PreTest.hasTemplate(Me.Paths.SourceFolder(Me.Resources, False), Me.Resources.GetStringValue("File_DestinationName_2"), Me.Resources)
+            If state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
             'verifier que le document est ouvert
             state = My.Component.PreTest.IsDocumentActive(Me.Resources, Me.document)
-            If state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
             '*** Affichage incorrect
             state = My.Component.PreTest.ViewIncorrect(Me.Resources)
-            If state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
             'verifier qui les signets existent
             state = My.Component.PreTest.BookmarkExists(Me.Resources, Me.document, New String() {"e01", "s01", "t01"})
-            If state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
@@ -279,14 +279,14 @@ Friend Class AU3x8702
             ' Any state other than Ready ends the phase before the document and user settings
             ' are restored. Only NotReady gets an extra attempt to close files in the work
             ' folders, and a failure there is returned instead of the original state.
-            If state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' Détecte si le dossier temporaire est ouvert dans l'explorer 
-                If state.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.NotReady Then
+                If state.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
 
                     '*** Verifie si des fichiers du repository sont encore ouverts 
-                    Dim closeState As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.AUWorkSpacePath(Me.Resources, False), Me.Resources)
-                    If closeState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                    Dim closeState As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.SourceFolder(Me.Resources, False), Me.Resources)
+                    If closeState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return closeState
                     End If
@@ -305,7 +305,7 @@ Friend Class AU3x8702
 
             '*** Ferme les fenetres inutiles 
             state = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return state
             End If
@@ -315,15 +315,15 @@ Friend Class AU3x8702
             My.Component.TestComplete.RestoreUserParameters(Me.userParameters)
 
             ' Verifie si des fichiers du repository sont encore ouverts 
-            state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.AUWorkSpacePath(Me.Resources, False), Me.Resources)
-            If state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.SourceFolder(Me.Resources, False), Me.Resources)
+            If state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return state
             End If
 
             '*** Finality en fonction du statut 
             state = My.Component.TestComplete.FinalTasks(Me.Resources)
-            If state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return state
             End If

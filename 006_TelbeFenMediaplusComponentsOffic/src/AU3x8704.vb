@@ -79,7 +79,7 @@ Friend Class AU3x8704
 
             ' An invalid application returns before the folder is emptied and the user
             ' parameters are saved, so userParameters stays Nothing.
-            If myReadyState.ReadyState <> enuReadyState.eRSSuccessful Then
+            If myReadyState.ReadyState <> enuReadyState.Ok Then
                 'if debug mode.
                 TraceHelp.FinTrace(Me.GetType.ToString, strMethodName)
                 Return myReadyState
@@ -227,7 +227,7 @@ Friend Class AU3x8704
             'Common tasks.
             myReadyState = My.Component.PreTest.CommonTasks(Resources, False)
 
-            If myReadyState.ReadyState <> enuReadyState.eRSSuccessful Then
+            If myReadyState.ReadyState <> enuReadyState.Ok Then
                 'if debug mode.
                 TraceHelp.FinTrace(Me.GetType.ToString, strMethodName)
                 Return myReadyState
@@ -238,7 +238,7 @@ Friend Class AU3x8704
             'Get begotten.
             myReadyState = My.Component.PreTest.GetDocument(Resources, document, Paths.WorkingFile(Resources, _
                                             Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If myReadyState.ReadyState <> enuReadyState.eRSSuccessful Then
+            If myReadyState.ReadyState <> enuReadyState.Ok Then
                 'if debug mode.
                 TraceHelp.FinTrace(Me.GetType.ToString, strMethodName)
                 Return myReadyState
@@ -247,7 +247,7 @@ Friend Class AU3x8704
             ' Check if the begotten document is active.
             myReadyState = My.Component.PreTest.IsDocumentActive(Resources, document)
 
-            If myReadyState.ReadyState <> enuReadyState.eRSSuccessful Then
+            If myReadyState.ReadyState <> enuReadyState.Ok Then
                 'if debug mode.
                 TraceHelp.FinTrace(Me.GetType.ToString, strMethodName)
                 Return myReadyState
@@ -256,7 +256,7 @@ Friend Class AU3x8704
             'Check if the view is incorrect.
             myReadyState = My.Component.PreTest.ViewIncorrect(Resources)
 
-            If myReadyState.ReadyState <> enuReadyState.eRSSuccessful Then
+            If myReadyState.ReadyState <> enuReadyState.Ok Then
                 'if debug mode.
                 TraceHelp.FinTrace(Me.GetType.ToString, strMethodName)
                 Return myReadyState
@@ -265,7 +265,7 @@ Friend Class AU3x8704
             'Check if there are bookmark s01 and e01 in the document.
             myReadyState = My.Component.PreTest.BookmarkExists(Resources, document, New String() {"e01", "s01"})
 
-            If myReadyState.ReadyState <> enuReadyState.eRSSuccessful Then
+            If myReadyState.ReadyState <> enuReadyState.Ok Then
                 Return myReadyState
             End If
 
@@ -302,14 +302,14 @@ Friend Class AU3x8704
 
             myReadyState = My.Component.TestComplete.CommonTasks(Resources, False)
 
-            If myReadyState.ReadyState <> enuReadyState.eRSSuccessful Then
+            If myReadyState.ReadyState <> enuReadyState.Ok Then
                 ' A cancel still closes everything in the working and Jalralor folders before
                 ' returning. If that close fails, its state is returned in place of the cancel
                 ' state.
-                If myReadyState.ReadyState = enuReadyState.eRSCancel Then
+                If myReadyState.ReadyState = enuReadyState.Ko Then
                     ' Paths(Resources, False) is the same folder that PreInit emptied.
                     Dim closeReadyState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
-                    If Not (closeReadyState.ReadyState = enuReadyState.eRSSuccessful) Then
+                    If Not (closeReadyState.ReadyState = enuReadyState.Ok) Then
                         'if debug mode.
                         TraceHelp.FinTrace(Me.GetType.ToString, strMethodName)
                         Return closeReadyState
@@ -329,7 +329,7 @@ Friend Class AU3x8704
             myReadyState = My.Component.TestComplete.CloseOtherFiles(Resources)
             ' If the other files cannot be closed, the method returns here and the user
             ' parameters are not restored.
-            If myReadyState.ReadyState <> enuReadyState.eRSSuccessful Then
+            If myReadyState.ReadyState <> enuReadyState.Ok Then
                 'if debug mode.
                 TraceHelp.FinTrace(Me.GetType.ToString, strMethodName)
                 Return myReadyState
@@ -339,7 +339,7 @@ Friend Class AU3x8704
 
             'Close all the files in Jalralor folders.
             myReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
-            If Not (myReadyState.ReadyState = enuReadyState.eRSSuccessful) Then
+            If Not (myReadyState.ReadyState = enuReadyState.Ok) Then
                 'if debug mode.
                 TraceHelp.FinTrace(Me.GetType.ToString, strMethodName)
                 Return myReadyState
@@ -347,7 +347,7 @@ Friend Class AU3x8704
 
             'Final tasks.
             myReadyState = My.Component.TestComplete.FinalTasks(Resources)
-            If myReadyState.ReadyState <> enuReadyState.eRSSuccessful Then
+            If myReadyState.ReadyState <> enuReadyState.Ok Then
                 'if debug mode.
                 TraceHelp.FinTrace(Me.GetType.ToString, strMethodName)
                 Return myReadyState

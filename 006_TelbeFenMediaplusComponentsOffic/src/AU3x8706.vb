@@ -35,7 +35,7 @@ Friend Class AU3x8706
     End Enum
 
     Private userParameters As Tools.UserParameters
-    Private document As Word.Document = Nothing
+    Private document As Microsoft.Office.Interop.Word.Document = Nothing
 
 #End Region
 
@@ -307,7 +307,7 @@ Friend Class AU3x8706
             ' Main-document-only means a merge type was chosen but no data source attached. This
             ' is checked before reading DataSource.Name, which has no attached file to name in
             ' this state.
-            If document.MailMerge.State = Word.WdMailMergeState.wdMainDocumentOnly Then
+            If document.MailMerge.State = Microsoft.Office.Interop.Word.WdMailMergeState.wdMainDocumentOnly Then
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_A")
                 TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_A")
@@ -329,7 +329,7 @@ Friend Class AU3x8706
 
             ' The document type is checked last, so a form letter with the wrong source reports
             ' response B, not C.
-            If document.MailMerge.MainDocumentType <> Word.WdMailMergeMainDocType.wdFormLetters Then
+            If document.MailMerge.MainDocumentType <> Microsoft.Office.Interop.Word.WdMailMergeMainDocType.wdFormLetters Then
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_C")
@@ -443,7 +443,7 @@ Friend Class AU3x8706
     ''' Returns False, rather than throwing, when the document name, bookmark or merge state is
     ''' wrong. Other errors are wrapped with the IsMergeCorrect number.
     ''' </summary>
-    Private Function IsMergeCorrect(ByVal document As Word.Document) As Boolean
+    Private Function IsMergeCorrect(ByVal document As Microsoft.Office.Interop.Word.Document) As Boolean
         TraceHelp.DebutTrace(Me.GetType().ToString, "IsMergeCorrect")
 
         Try
@@ -460,7 +460,7 @@ Friend Class AU3x8706
 
             ' A plain document (no merge set up) and the header-source state both count as an
             ' incorrect merge. Any other state goes on to the finer checks in Test.
-            If document.MailMerge.State = Word.WdMailMergeState.wdNormalDocument Or document.MailMerge.State = Word.WdMailMergeState.wdMainAndSourceAndHeader Then
+            If document.MailMerge.State = Microsoft.Office.Interop.Word.WdMailMergeState.wdNormalDocument Or document.MailMerge.State = Microsoft.Office.Interop.Word.WdMailMergeState.wdMainAndSourceAndHeader Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "IsMergeCorrect")
                 Return False
             End If

@@ -58,7 +58,7 @@ Friend Class AU3x8707
             returnValue = My.Component.PreInit.IsValidApplication(MyBase.Resources)
             ' A state that is not ready is returned as it is. The folder purge, the common
             ' tasks and the saving of user parameters are then skipped.
-            If returnValue.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.State_Ready Then
+            If returnValue.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return returnValue
             End If
@@ -211,7 +211,7 @@ Friend Class AU3x8707
         Try
             'Standard test
             returnValue = My.Component.PreTest.CommonTasks(Resources, False)
-            If returnValue.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.State_Ready Then
+            If returnValue.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return returnValue
             End If
@@ -224,35 +224,35 @@ Friend Class AU3x8707
             ' The active, bookmark and merge checks below use this document, so this lookup
             ' must stay ahead of them. Each check returns the first result that is not ready,
             ' and the later checks do not run.
-            If returnValue.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.State_Ready Then
+            If returnValue.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return returnValue
             End If
 
             'verify if the document is active.
             returnValue = My.Component.PreTest.IsDocumentActive(Resources, document)
-            If returnValue.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.State_Ready Then
+            If returnValue.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return returnValue
             End If
 
             'Verify if the view is Incorrect
             returnValue = My.Component.PreTest.ViewIncorrect(Resources)
-            If returnValue.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.State_Ready Then
+            If returnValue.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return returnValue
             End If
 
             'Verify if the template bookmark exists
             returnValue = My.Component.PreTest.BookmarkExists(Resources, document, New String() {"e01", "s01"})
-            If returnValue.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.State_Ready Then
+            If returnValue.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return returnValue
             End If
 
             'Verify if the document is a merged document
             returnValue = My.Component.PreTest.isMergedDocument(Resources, document)
-            If returnValue.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.State_Ready Then
+            If returnValue.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return returnValue
             End If
@@ -289,11 +289,11 @@ Friend Class AU3x8707
             ' On a warning, every file in both working folders is closed first. If that fails,
             ' the close result replaces the warning. Any other state that is not ready is
             ' returned without closing anything.
-            If returnValue.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.State_Ready Then
+            If returnValue.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'CloseAllFilesInJalralorFolders after an error during the commonTask
-                If returnValue.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.State_Warning Then
+                If returnValue.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim closeReturnValue As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.WorkingFolder(Resources, False), Resources)
-                    If closeReturnValue.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.State_Ready Then
+                    If closeReturnValue.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                         Return closeReturnValue
                     End If
@@ -315,7 +315,7 @@ Friend Class AU3x8707
             returnValue = My.Component.TestComplete.CloseOtherFiles(Resources)
             ' Returning here skips RestoreUserParameters and the later steps, so the user's
             ' parameters stay unrestored on this path.
-            If returnValue.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.State_Ready Then
+            If returnValue.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return returnValue
             End If
@@ -328,14 +328,14 @@ Friend Class AU3x8707
             ' Closing all files in the working folders runs only after the working file and
             ' the other documents are closed and the parameters restored. A result that is not
             ' ready stops before FinalTasks.
-            If returnValue.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.State_Ready Then
+            If returnValue.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return returnValue
             End If
 
             'final tasks
             returnValue = My.Component.TestComplete.FinalTasks(Resources)
-            If returnValue.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.State_Ready Then
+            If returnValue.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return returnValue
             End If

@@ -6,7 +6,7 @@ Imports TelbeFen.Common.Exceptions
 Imports TelbeFen.Mediaplus
 Imports TelbeFen.Mediaplus.Components
 Imports TelbeFen.Mediaplus.Components.Office.V2016.Word
-Imports TelbeFen.Mediaplus.Components.Office.V2016.Word.My.Component
+Imports TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.My.Component
 Imports TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.Tools
 Imports TelbeFen.Mediaplus.Client.Plugin.Base
 Imports TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit
@@ -95,10 +95,10 @@ Friend Class AU3x8709
         Try
 
             'Vérification des parametres utilisateur
-            Dim _ReturnValue As Client.Plugin.Base.AssignedUnit.ReadyState = TelbeFen.Mediaplus.Components.Office.V2016.Word.My.Component.PreInit.IsValidApplication(Resources)
+            Dim _ReturnValue As Client.Plugin.Base.AssignedUnit.ReadyState = TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.My.Component.PreInit.IsValidApplication(Resources)
             ' A failed application check returns its own state before the source folder is emptied
             ' or settings are saved, so userParameters stays Nothing.
-            If _ReturnValue.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If _ReturnValue.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return _ReturnValue
             End If
@@ -107,10 +107,10 @@ Friend Class AU3x8709
             TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileSystem.EmptyTheFolder(Paths.SourceFolder(Resources, False))
 
             'Tâches communes entre les unités assignées
-            TelbeFen.Mediaplus.Components.Office.V2016.Word.My.Component.PreInit.CommonTasks(Resources.ApplicationProcessName, Resources, Nothing)
+            TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.My.Component.PreInit.CommonTasks(Resources.ApplicationProcessName, Resources, Nothing)
 
             'Sauvegarde des propriétés de l'application
-            userParameters = TelbeFen.Mediaplus.Components.Office.V2016.Word.My.Component.PreInit.SaveUserParameters(Resources)
+            userParameters = TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.My.Component.PreInit.SaveUserParameters(Resources)
 
         Catch ex As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
@@ -173,20 +173,20 @@ Friend Class AU3x8709
             TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileSystem.FileCopy(fileCopy)
 
             'Ouverture du document
-            document = TelbeFen.Mediaplus.Components.Office.V2016.Word.My.Component.ApplicationManager.Application.Documents.Open(Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")))
+            document = TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.My.Component.ApplicationManager.Application.Documents.Open(Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")))
 
             'Activation du document
             document.Activate()
 
             'Gestion de la vue
-            TelbeFen.Mediaplus.Components.Office.V2016.Word.My.Component.Init.ManageInitialView(Paths)
+            TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.My.Component.Init.ManageInitialView(Paths)
 
 
             'Sauvegarde des parametres du document
-            TelbeFen.Mediaplus.Components.Office.V2016.Word.My.Component.Init.SaveParamDocument(userParameters)
+            TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.My.Component.Init.SaveParamDocument(userParameters)
 
             'Tâches communes entre les unités assignées
-            TelbeFen.Mediaplus.Components.Office.V2016.Word.My.Component.Init.FinalTasks(Resources, Paths)
+            TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.My.Component.Init.FinalTasks(Resources, Paths)
 
         Catch ex As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
@@ -224,20 +224,20 @@ Friend Class AU3x8709
         Try
 
             'Tâches communes entre les unités assignées
-            Dim _ReturnValue As Client.Plugin.Base.AssignedUnit.ReadyState = TelbeFen.Mediaplus.Components.Office.V2016.Word.My.Component.PreTest.CommonTasks(Resources, False)
+            Dim _ReturnValue As Client.Plugin.Base.AssignedUnit.ReadyState = TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.My.Component.PreTest.CommonTasks(Resources, False)
             ' When the common tasks fail, Word is not activated and no document check runs.
-            If _ReturnValue.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If _ReturnValue.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return _ReturnValue
             End If
 
             'Activation Ms Word
-            TelbeFen.Mediaplus.Components.Office.V2016.Word.My.Component.ApplicationManager.Activate()
+            TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.My.Component.ApplicationManager.Activate()
 
             'Ouverture du document à tester
-            _ReturnValue = TelbeFen.Mediaplus.Components.Office.V2016.Word.My.Component.PreTest.GetDocument(Resources, document, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
+            _ReturnValue = TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.My.Component.PreTest.GetDocument(Resources, document, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
             ' The following checks compare against the literal 1 rather than
-            ' EnuReadyState.Success, so a step counts as passed only when its state value equals
+            ' EnuReadyState.Ok, so a step counts as passed only when its state value equals
             ' 1.
             If _ReturnValue.ReadyState <> 1 Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
@@ -245,21 +245,21 @@ Friend Class AU3x8709
             End If
 
             'Test si le document est actif
-            _ReturnValue = TelbeFen.Mediaplus.Components.Office.V2016.Word.My.Component.PreTest.IsDocumentActive(Resources, document)
+            _ReturnValue = TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.My.Component.PreTest.IsDocumentActive(Resources, document)
             If _ReturnValue.ReadyState <> 1 Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return _ReturnValue
             End If
 
             'Test de la vue courante du document
-            _ReturnValue = TelbeFen.Mediaplus.Components.Office.V2016.Word.My.Component.PreTest.ViewIncorrect(Resources)
+            _ReturnValue = TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.My.Component.PreTest.ViewIncorrect(Resources)
             If _ReturnValue.ReadyState <> 1 Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return _ReturnValue
             End If
 
             'Test si la bookmarks existe
-            _ReturnValue = TelbeFen.Mediaplus.Components.Office.V2016.Word.My.Component.PreTest.BookmarkExists(Resources, document, New String() {"e01"})
+            _ReturnValue = TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.My.Component.PreTest.BookmarkExists(Resources, document, New String() {"e01"})
             ' The bookmark "e01" must exist in the document. The array lets the same call check
             ' several names.
             If _ReturnValue.ReadyState <> 1 Then
@@ -268,7 +268,7 @@ Friend Class AU3x8709
             End If
 
             'Test le document
-            _ReturnValue = TelbeFen.Mediaplus.Components.Office.V2016.Word.My.Component.PreTest.isMergedDocument(Resources, document)
+            _ReturnValue = TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.My.Component.PreTest.isMergedDocument(Resources, document)
             If _ReturnValue.ReadyState <> 1 Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return _ReturnValue
@@ -307,16 +307,16 @@ Friend Class AU3x8709
         Try
             ' tâches communes entre les unités assignées
 
-            Dim _ReturnValue As Client.Plugin.Base.AssignedUnit.ReadyState = TelbeFen.Mediaplus.Components.Office.V2016.Word.My.Component.TestComplete.CommonTasks(Resources, False)
+            Dim _ReturnValue As Client.Plugin.Base.AssignedUnit.ReadyState = TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.My.Component.TestComplete.CommonTasks(Resources, False)
             ' A non-success result from the common tasks ends the phase with that state, and
             ' nothing is restored. Only when that state is Init are the files in the working and
             ' source folders closed first. If that close fails, its state is returned instead of
             ' Init.
-            If _ReturnValue.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success Then
-                If _ReturnValue.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Init Then
+            If _ReturnValue.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If _ReturnValue.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     'fermeture de tous les fichiers dans les rep. source et destination
-                    Dim _ReturnValue2 As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = TelbeFen.Mediaplus.Components.Office.V2016.Word.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFolder(Resources, False), Resources)
-                    If _ReturnValue2.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success Then
+                    Dim _ReturnValue2 As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFolder(Resources, False), Resources)
+                    If _ReturnValue2.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return _ReturnValue2
                     End If
@@ -326,35 +326,35 @@ Friend Class AU3x8709
             End If
 
             'Restore les parametres du document
-            TelbeFen.Mediaplus.Components.Office.V2016.Word.My.Component.TestComplete.RestoreParamDocument(userParameters)
+            TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.My.Component.TestComplete.RestoreParamDocument(userParameters)
 
             'fermeture des documents en erreur
-            TelbeFen.Mediaplus.Components.Office.V2016.Word.My.Component.TestComplete.CloseWorkingFile(Resources, 1)
+            TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.My.Component.TestComplete.CloseWorkingFile(Resources, 1)
 
             'Fermeture des autres documents
-            _ReturnValue = TelbeFen.Mediaplus.Components.Office.V2016.Word.My.Component.TestComplete.CloseOtherFiles(Resources)
+            _ReturnValue = TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.My.Component.TestComplete.CloseOtherFiles(Resources)
             ' Document parameters are restored before the working file is closed. User parameters
             ' are restored only after the other files closed successfully, so a failure here
             ' returns with user settings not yet restored.
-            If _ReturnValue.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If _ReturnValue.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return _ReturnValue
             End If
 
             'Restore les parametres utilisateur
-            TelbeFen.Mediaplus.Components.Office.V2016.Word.My.Component.TestComplete.RestoreUserParameters(userParameters)
+            TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.My.Component.TestComplete.RestoreUserParameters(userParameters)
 
             'fermeture de tous les fichiers dans les rep. source et destination
-            _ReturnValue = TelbeFen.Mediaplus.Components.Office.V2016.Word.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFolder(Resources, False), Resources)
+            _ReturnValue = TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFolder(Resources, False), Resources)
             ' If closing the folder files fails, FinalTasks does not run.
-            If _ReturnValue.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If _ReturnValue.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return _ReturnValue
             End If
 
             'Tâches communes entre les unités assignées
-            _ReturnValue = TelbeFen.Mediaplus.Components.Office.V2016.Word.My.Component.TestComplete.FinalTasks(Resources)
-            If _ReturnValue.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success Then
+            _ReturnValue = TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.My.Component.TestComplete.FinalTasks(Resources)
+            If _ReturnValue.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return _ReturnValue
             End If

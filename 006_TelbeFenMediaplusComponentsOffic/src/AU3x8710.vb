@@ -88,7 +88,7 @@ Friend Class AU3x8710
             ' Vérifier l'environnement
             RetourPreInit = My.Component.PreInit.IsValidApplication(Me.Resources)
             ' Si Mauvais environnement retour avec le message d'erreur
-            If Not RetourPreInit.ReadyState = AssignedUnit.ReadyState.EnuReadyState.ReadyComplete Then
+            If Not RetourPreInit.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Tracage de la fin de la méthode
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return RetourPreInit
@@ -255,7 +255,7 @@ Friend Class AU3x8710
 
             ' Each check returns the first result that is not ReadyComplete, and
             ' MyBase.PreTest is then not called.
-            If Not RetourPreTest.ReadyState = AssignedUnit.ReadyState.EnuReadyState.ReadyComplete Then
+            If Not RetourPreTest.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return RetourPreTest
             End If
@@ -266,7 +266,7 @@ Friend Class AU3x8710
             ' GetDocument runs before the other checks that take document as an argument.
             RetourPreTest = My.Component.PreTest.GetDocument(Resources, document, Paths.WorkingFile(Me.Resources, CStr(Resources.GetStringValue("File_DestinationName_1"))), Paths)
 
-            If Not RetourPreTest.ReadyState = AssignedUnit.ReadyState.EnuReadyState.ReadyComplete Then
+            If Not RetourPreTest.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return RetourPreTest
             End If
@@ -274,7 +274,7 @@ Friend Class AU3x8710
             'Vérification que le document est actif
             RetourPreTest = My.Component.PreTest.IsDocumentActive(Me.Resources, document)
 
-            If Not RetourPreTest.ReadyState = AssignedUnit.ReadyState.EnuReadyState.ReadyComplete Then
+            If Not RetourPreTest.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return RetourPreTest
             End If
@@ -282,7 +282,7 @@ Friend Class AU3x8710
             'Le mode d'affichage du document avant traitement est dans une vue correcte.
             RetourPreTest = My.Component.PreTest.ViewIncorrect(Me.Resources)
 
-            If Not RetourPreTest.ReadyState = AssignedUnit.ReadyState.EnuReadyState.ReadyComplete Then
+            If Not RetourPreTest.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return RetourPreTest
             End If
@@ -290,7 +290,7 @@ Friend Class AU3x8710
             'Vérification que les signets de validité sont présents
             RetourPreTest = My.Component.PreTest.BookmarkExists(Me.Resources, document, New String() {"e01"})
 
-            If Not RetourPreTest.ReadyState = AssignedUnit.ReadyState.EnuReadyState.ReadyComplete Then
+            If Not RetourPreTest.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return RetourPreTest
             End If
@@ -298,7 +298,7 @@ Friend Class AU3x8710
             'Vérification que le document n'est pas déjà un document fusionné
             RetourPreTest = My.Component.PreTest.isMergedDocument(Me.Resources, document)
 
-            If Not RetourPreTest.ReadyState = AssignedUnit.ReadyState.EnuReadyState.ReadyComplete Then
+            If Not RetourPreTest.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return RetourPreTest
             End If
@@ -339,13 +339,13 @@ Friend Class AU3x8710
             Dim RetourTestComplete As AssignedUnit.ReadyState
             ' traitement standards  
             RetourTestComplete = My.Component.TestComplete.CommonTasks(Me.Resources, False)
-            If Not RetourTestComplete.ReadyState = AssignedUnit.ReadyState.EnuReadyState.ReadyComplete Then
+            If Not RetourTestComplete.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Files in the working folders are closed only for ReadyNotComplete; any other
                 ' state returns without closing them.
-                If RetourTestComplete.ReadyState = AssignedUnit.ReadyState.EnuReadyState.ReadyNotComplete Then
+                If RetourTestComplete.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     ' Fermer tous les fichiers ouverts dans les dossiers de travail
                     Dim rs As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Me.Resources), Paths(Me.Resources, False), Resources)
-                    If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyComplete Then
+                    If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         ' If closing fails, its result is returned in place of the CommonTasks
                         ' result.
@@ -364,7 +364,7 @@ Friend Class AU3x8710
             RetourTestComplete = My.Component.TestComplete.CloseOtherFiles(Resources)
             ' If other files cannot be closed, the method returns before the user parameters
             ' are restored.
-            If Not RetourTestComplete.ReadyState = AssignedUnit.ReadyState.EnuReadyState.ReadyComplete Then
+            If Not RetourTestComplete.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return RetourTestComplete
             End If
@@ -376,14 +376,14 @@ Friend Class AU3x8710
             ' Fermer tous les fichiers ouverts dans les dossiers de travail
             RetourTestComplete = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Me.Resources), Paths(Me.Resources, False), Resources)
 
-            If Not RetourTestComplete.ReadyState = AssignedUnit.ReadyState.EnuReadyState.ReadyComplete Then
+            If Not RetourTestComplete.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return RetourTestComplete
             End If
             'Dans le cas où le Testcomplete.Finaltack modifié,intégrer les retours dans le if.
             RetourTestComplete = My.Component.TestComplete.FinalTasks(Me.Resources)
             ' The base TestComplete runs only when FinalTasks returns ReadyComplete.
-            If Not RetourTestComplete.ReadyState = AssignedUnit.ReadyState.EnuReadyState.ReadyComplete Then
+            If Not RetourTestComplete.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return RetourTestComplete
             End If

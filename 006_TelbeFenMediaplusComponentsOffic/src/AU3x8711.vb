@@ -318,7 +318,7 @@ Class AU3x8711
             'Restaure les paramètres du document
             My.Component.TestComplete.RestoreParamDocument(userParameters)
 
-            'close tous les documents (DESTINATION/toutes-annexes/doc_A/word.docx etc...avec la save option, elle est à wdSaveChanges terme de se close"Sauvegarder les modifications ?" )
+            'close tous les documents (DESTINATION/toutes-annexes/doc_A/Microsoft.Office.Interop.Word.docx etc...avec la save option, elle est à wdSaveChanges terme de se close"Sauvegarder les modifications ?" )
             My.Component.TestComplete.CloseWorkingFile(Me.Resources, 1)
 
             'Close les autres fichiers présent dans le work-folder (pDESTINATION/toutes-annexes/doc_A/test.xlsx etc... ) (et juste ceux-là, pas les autres automatisations) 

@@ -92,7 +92,7 @@ Friend Class AU3x8713
         Try
             ' Vérification de la validité de l'Application
             oReadyState = My.Component.PreInit.IsValidApplication(MyClass.Resources)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return oReadyState
             End If
 
@@ -220,7 +220,7 @@ Friend Class AU3x8713
         Try
             ' Tache commune
             oReadyState = My.Component.PreTest.CommonTasks(MyClass.Resources, False)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 WordTools.TraceHelp.FinTrace(MyClass.GetType.ToString, "PreTest")
                 Return oReadyState
             End If
@@ -230,19 +230,19 @@ Friend Class AU3x8713
             My.Component.ApplicationManager.Activate()
 
             oReadyState = My.Component.PreTest.GetDocument(MyClass.Resources, MyClass.document, MyClass.Paths.WorkingFile(MyClass.Resources, MyClass.Resources.GetStringValue("File_DestinationName_1")), MyClass.Paths)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 WordTools.TraceHelp.FinTrace(MyClass.GetType.ToString, "PreTest")
                 Return oReadyState
             End If
 
             oReadyState = My.Component.PreTest.IsDocumentActive(MyClass.Resources, MyClass.document)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 WordTools.TraceHelp.FinTrace(MyClass.GetType.ToString, "PreTest")
                 Return oReadyState
             End If
 
             oReadyState = My.Component.PreTest.ViewIncorrect(MyClass.Resources)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 WordTools.TraceHelp.FinTrace(MyClass.GetType.ToString, "PreTest")
                 Return oReadyState
             End If
@@ -250,13 +250,13 @@ Friend Class AU3x8713
             ' The learner must keep both bookmarks; if either is missing, grading stops here with
             ' that state.
             oReadyState = My.Component.PreTest.BookmarkExists(MyClass.Resources, MyClass.document, {"s01", "t01"})
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 WordTools.TraceHelp.FinTrace(MyClass.GetType.ToString, "PreTest")
                 Return oReadyState
             End If
 
             oReadyState = My.Component.PreTest.isMergedDocument(MyClass.Resources, MyClass.document)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 WordTools.TraceHelp.FinTrace(MyClass.GetType.ToString, "PreTest")
                 Return oReadyState
             End If
@@ -288,13 +288,13 @@ Friend Class AU3x8713
 
             ' Tache commune 
             oReadyState = My.Component.TestComplete.CommonTasks(MyClass.Resources, False)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' On ResetObjetState the files in the working and processing folders are closed
                 ' first; if that closing is not Ready, its state is returned in place of
                 ' ResetObjetState.
-                If oReadyState.ReadyState = ReadyState.EnuReadyState.ResetObjetState Then
+                If oReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
                     Dim oCloseReadyState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(MyClass.Paths.WorkingFolder(MyClass.Resources), MyClass.Paths(MyClass.Resources, False), MyClass.Resources)
-                    If oCloseReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+                    If oCloseReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         WordTools.TraceHelp.FinTrace(MyClass.GetType.ToString, "TestComplete")
                         Return oCloseReadyState
                     End If
@@ -309,7 +309,7 @@ Friend Class AU3x8713
             My.Component.TestComplete.CloseWorkingFile(MyClass.Resources, 1)
             ' Fermeture de tout fichier document ouvert non sauvegardé.
             oReadyState = My.Component.TestComplete.CloseOtherFiles(MyClass.Resources)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 WordTools.TraceHelp.FinTrace(MyClass.GetType.ToString, "TestComplete")
                 Return oReadyState
             End If
@@ -319,14 +319,14 @@ Friend Class AU3x8713
 
             ' Fermeture des fichiers ouverts dans les dossiers de travail et destinations
             oReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(MyClass.Paths.WorkingFolder(MyClass.Resources), MyClass.Paths(MyClass.Resources, False), MyClass.Resources)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 WordTools.TraceHelp.FinTrace(MyClass.GetType.ToString, "TestComplete")
                 Return oReadyState
             End If
 
             ' Tache commune 
             oReadyState = My.Component.TestComplete.FinalTasks(MyClass.Resources)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 WordTools.TraceHelp.FinTrace(MyClass.GetType.ToString, "TestComplete")
                 Return oReadyState
             End If
@@ -538,5 +538,10 @@ Friend Class AU3x8713
 
 #End Region
 
+
+    ''' <summary>
+    ''' Vrai quand une erreur a été traitée pendant l'unité ; remis à Faux au TestComplete.
+    ''' </summary>
+    Private handleException As Boolean
 
 End Class

@@ -64,7 +64,7 @@ Friend Class AU3x8801
             ' A non-OK response returns at once, so the working folder is not emptied, Word is not
             ' prepared and oParams is never set.
             oReadyStateResponse = My.Component.PreInit.IsValidApplication(Resources)
-            If oReadyStateResponse.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If oReadyStateResponse.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Every exit path closes the trace itself, because no Finally block does it.
                 TraceHelp.FinTrace(MyBase.GetType.ToString, "PreInit")
                 Return oReadyStateResponse
@@ -202,7 +202,7 @@ Friend Class AU3x8801
             Dim oReadyStateResponse As Base.AssignedUnit.ReadyState
 
             oReadyStateResponse = My.Component.PreTest.CommonTasks(Resources, False)
-            If oReadyStateResponse.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If oReadyStateResponse.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(MyBase.GetType.ToString, "PreTest")
                 Return oReadyStateResponse
             End If
@@ -212,21 +212,21 @@ Friend Class AU3x8801
 
             'Check that the good File is open
             oReadyStateResponse = My.Component.PreTest.GetDocument(Resources, document, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If oReadyStateResponse.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If oReadyStateResponse.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(MyBase.GetType.ToString, "PreTest")
                 Return oReadyStateResponse
             End If
 
             'Check that the document is active
             oReadyStateResponse = My.Component.PreTest.IsDocumentActive(Resources, document)
-            If oReadyStateResponse.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If oReadyStateResponse.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(MyBase.GetType.ToString, "PreTest")
                 Return oReadyStateResponse
             End If
 
             'Check that the bookmaks exists
             oReadyStateResponse = My.Component.PreTest.BookmarkExists(Resources, document, New String() {"e01", "e02", "e03"})
-            If oReadyStateResponse.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If oReadyStateResponse.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(MyBase.GetType.ToString, "PreTest")
                 Return oReadyStateResponse
             End If
@@ -266,7 +266,7 @@ Friend Class AU3x8801
                 TraceHelp.FinTrace(MyBase.GetType.ToString, "Test", "Html_Response_A")
                 ' The ready state is OK even when the score is 0; it reports that the test ran,
                 ' not whether the learner passed.
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'teste le type de vue 
@@ -274,7 +274,7 @@ Friend Class AU3x8801
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_A")
                 TraceHelp.FinTrace(MyBase.GetType.ToString, "Test", "Html_Response_A")
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' test la visualisation des marges
@@ -282,7 +282,7 @@ Friend Class AU3x8801
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(MyBase.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'test du reduction mode page 
@@ -290,7 +290,7 @@ Friend Class AU3x8801
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_A")
                 TraceHelp.FinTrace(MyBase.GetType.ToString, "Test", "Html_Response_A")
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' A score of 100 needs all four checks to pass; there is no partial score.
@@ -312,7 +312,7 @@ Friend Class AU3x8801
         End Try
 
         TraceHelp.FinTrace(MyBase.GetType.ToString, "Test", "Ok")
-        Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.OK)
+        Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -325,13 +325,13 @@ Friend Class AU3x8801
             Dim oReadyStateResponse As Base.AssignedUnit.ReadyState
 
             oReadyStateResponse = My.Component.TestComplete.CommonTasks(Resources, False)
-            If oReadyStateResponse.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If oReadyStateResponse.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only a NOK state triggers closing the files in the working folders before
                 ' returning. If that cleanup fails, its response is returned instead of the
                 ' original one.
-                If oReadyStateResponse.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.NOK Then
+                If oReadyStateResponse.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim oReadyStateResponse2 As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
-                    If oReadyStateResponse2.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+                    If oReadyStateResponse2.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(MyBase.GetType.ToString, "TestComplete")
                         Return oReadyStateResponse2
                     End If
@@ -348,7 +348,7 @@ Friend Class AU3x8801
             oReadyStateResponse = My.Component.TestComplete.CloseOtherFiles(Resources)
             ' Returning here skips RestoreUserParameters, so the learner's saved settings are not
             ' restored on this path.
-            If oReadyStateResponse.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If oReadyStateResponse.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(MyBase.GetType.ToString, "TestComplete")
                 Return oReadyStateResponse
             End If
@@ -359,14 +359,14 @@ Friend Class AU3x8801
             'ensure all jalralor files are closed
             oReadyStateResponse = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
             ' This final sweep runs after the user parameters have been restored.
-            If oReadyStateResponse.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If oReadyStateResponse.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(MyBase.GetType.ToString, "TestComplete")
                 Return oReadyStateResponse
             End If
 
             'Final tasks
             oReadyStateResponse = My.Component.TestComplete.FinalTasks(Resources)
-            If oReadyStateResponse.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If oReadyStateResponse.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(MyBase.GetType.ToString, "TestComplete")
                 Return oReadyStateResponse
             End If

@@ -68,7 +68,7 @@ Partial Class AU3x8803
 
             rsResult = My.Component.PreInit.IsValidApplication(Me.Resources)
 
-            If rsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.SuccessReadyState Then
+            If rsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return rsResult
@@ -205,7 +205,7 @@ Partial Class AU3x8803
 
             rsResult = My.Component.PreTest.CommonTasks(Me.Resources, False)
 
-            If rsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.SuccessReadyState Then
+            If rsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rsResult
@@ -217,7 +217,7 @@ Partial Class AU3x8803
             'Get the working file
             rsResult = My.Component.PreTest.GetDocument(Me.Resources, document, Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Me.Paths)
 
-            If rsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.SuccessReadyState Then
+            If rsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rsResult
@@ -227,7 +227,7 @@ Partial Class AU3x8803
             'Check if the document is active
             rsResult = My.Component.PreTest.IsDocumentActive(Me.Resources, document)
 
-            If rsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.SuccessReadyState Then
+            If rsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rsResult
             End If
@@ -235,7 +235,7 @@ Partial Class AU3x8803
             'Check View
             rsResult = My.Component.PreTest.ViewIncorrect(Me.Resources)
 
-            If rsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.SuccessReadyState Then
+            If rsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rsResult
@@ -245,7 +245,7 @@ Partial Class AU3x8803
             'Check bookmarks
             rsResult = My.Component.PreTest.BookmarkExists(Me.Resources, document, {"e01", "s01", "t01"})
 
-            If rsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.SuccessReadyState Then
+            If rsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rsResult
@@ -255,7 +255,7 @@ Partial Class AU3x8803
             ' Runs only after BookmarkExists has confirmed s01 is present.
             rsResult = IsBookmarS01OK(Me.Resources, document)
 
-            If rsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.SuccessReadyState Then
+            If rsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rsResult
@@ -296,15 +296,15 @@ Partial Class AU3x8803
             rsResult = My.Component.TestComplete.CommonTasks(Me.Resources, False)
 
             ' A non-success result ends the step before settings are restored or files are closed.
-            If rsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.SuccessReadyState Then
+            If rsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 'In case of empty structure : we close all files in jalralor folder
-                If rsResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.EmptyReadyState Then
+                If rsResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
 
                     ' An empty result still closes whatever is open in both working folders. A
                     ' failed close is returned in place of the empty result.
                     rsCloseResult = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.WorkingFolder(Me.Resources, False), Me.Resources)
-                    If rsCloseResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.SuccessReadyState Then
+                    If rsCloseResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return rsCloseResult
                     End If
@@ -325,7 +325,7 @@ Partial Class AU3x8803
             ' Init.
             rsResult = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
 
-            If rsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.SuccessReadyState Then
+            If rsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return rsResult
@@ -338,7 +338,7 @@ Partial Class AU3x8803
             'All files closing in folders
             rsResult = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.WorkingFolder(Me.Resources, False), Me.Resources)
 
-            If rsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.SuccessReadyState Then
+            If rsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return rsResult
@@ -349,7 +349,7 @@ Partial Class AU3x8803
             'Final tasks
             rsResult = My.Component.TestComplete.FinalTasks(Me.Resources)
 
-            If rsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.SuccessReadyState Then
+            If rsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return rsResult
@@ -426,5 +426,36 @@ Partial Class AU3x8803
     End Function
 
 #End Region
+
+    ''' <summary>
+    ''' Vérifie que le signet s01 du fichier d'exercice a gardé son texte ; sinon l'unité doit
+    ''' être recommencée.
+    ''' </summary>
+    Private Function IsBookmarS01OK(ByVal resources As Client.Plugin.Base.V1.ResourceManager, ByVal document As Microsoft.Office.Interop.Word.Document) As AssignedUnit.ReadyState
+        Dim messageBoxContent As Client.Plugin.Base.V1.Forms.MessageBoxContent
+        Tools.TraceHelp.DebutTrace(Me.GetType.ToString, "IsBookmarS01OK")
+        Try
+            If document.Bookmarks("s01").Empty Then
+                messageBoxContent = New Client.Plugin.Base.V1.Forms.MessageBoxContent()
+                messageBoxContent.Message = resources.GetStringValue("General_Message_D")
+                messageBoxContent.Title = resources.GetStringValue("MessageBox_Title_Warning")
+                messageBoxContent.Buttons = MessageBoxButtons.OK
+                messageBoxContent.Icon = MessageBoxIcon.Warning
+                Tools.TraceHelp.FinTrace(Me.GetType.ToString, "IsBookmarS01OK", "ShowDialogAndStartAgain")
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, messageBoxContent)
+            End If
+            Tools.TraceHelp.FinTrace(Me.GetType.ToString, "IsBookmarS01OK", "Ok")
+            Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
+        Catch ex As TelbeFen.Common.Exceptions.WindowsApplicationException
+            Tools.TraceHelp.FinTrace(Me.GetType.ToString, "IsBookmarS01OK")
+            Throw
+        Catch ex As Exception
+            Dim err As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la vérification du signet s01 de la classe : " & Me.GetType.ToString, ex)
+            err.ErrorNumber = enuExceptionNumber.AU3x8803_isBookmarkS01_Error
+            Trace.TraceError("Error : " & err.ToString)
+            Tools.TraceHelp.FinTrace(Me.GetType.ToString, "IsBookmarS01OK")
+            Throw err
+        End Try
+    End Function
 
 End Class

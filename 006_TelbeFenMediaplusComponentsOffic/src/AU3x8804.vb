@@ -370,7 +370,7 @@ Class AU3x8804
             If readystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On Cancel, an attempt is made to close every file in the application folders. A
                 ' failure there is returned in place of the Cancel state.
-                If readystate.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Cancel Then
+                If readystate.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     'L'utilisateur demande au contrôlant de fermer tous les fichiers qui sont dans les répertoires de l'application
                     Dim readystateTemp As AssignedUnit.ReadyState
                     readystateTemp = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
@@ -558,8 +558,8 @@ Class AU3x8804
                     Or header.Shapes.Count >= 1 Then
                     msgContent.Message = resources.GetStringValue("General_Message_D")
                     msgContent.Title = resources.GetStringValue("MessageBox_Title_Warning")
-                    msgContent.Buttons = Windows.Forms.MessageBoxButtons.OK
-                    msgContent.Icon = Windows.Forms.MessageBoxIcon.Exclamation
+                    msgContent.Buttons = System.Windows.Forms.MessageBoxButtons.OK
+                    msgContent.Icon = System.Windows.Forms.MessageBoxIcon.Exclamation
                     'il ne faut en mettre qu'un seul à Exclamation dans le message
                     Trace.TraceInformation("Retour : ShowDialogAndStartAgain")
                     TraceHelp.FinTrace(Me.GetType.ToString, "ContentHeaderOK", "ShowDialogAndStartAgain")
@@ -608,8 +608,8 @@ Class AU3x8804
                 'S'il n'y a pas le bon texte dans le Header.
                 msgContent.Message = resources.GetStringValue("General_Message_D")
                 msgContent.Title = resources.GetStringValue("MessageBox_Title_Warning")
-                msgContent.Buttons = Windows.Forms.MessageBoxButtons.OK
-                msgContent.Icon = Windows.Forms.MessageBoxIcon.Exclamation
+                msgContent.Buttons = System.Windows.Forms.MessageBoxButtons.OK
+                msgContent.Icon = System.Windows.Forms.MessageBoxIcon.Exclamation
                 'il ne faut en mettre qu'un seul à Exclamation dans le message
                 Trace.TraceInformation("Retour : ShowDialogAndStartAgain")
                 TraceHelp.FinTrace(Me.GetType.ToString, "TextChangeHeaderOK", "ShowDialogAndStartAgain")
@@ -654,8 +654,8 @@ Class AU3x8804
                 'Si l'alignement du Header ou du Footer n'est pas le bon.
                 msgContent.Message = resources.GetStringValue("General_Message_D")
                 msgContent.Title = resources.GetStringValue("MessageBox_Title_Warning")
-                msgContent.Buttons = Windows.Forms.MessageBoxButtons.OK
-                msgContent.Icon = Windows.Forms.MessageBoxIcon.Exclamation
+                msgContent.Buttons = System.Windows.Forms.MessageBoxButtons.OK
+                msgContent.Icon = System.Windows.Forms.MessageBoxIcon.Exclamation
                 'il ne faut en mettre qu'un seul à Exclamation dans le message
                 Trace.TraceInformation("Retour : ShowDialogAndStartAgain")
                 TraceHelp.FinTrace(Me.GetType.ToString, "TextAlignOK", "ShowDialogAndStartAgain")

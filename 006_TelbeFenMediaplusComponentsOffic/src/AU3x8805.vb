@@ -79,7 +79,7 @@ Friend Class AU3x8805
 			oReturnStateMachine = My.Component.PreInit.IsValidApplication(Resources)
 			' An invalid application stops the phase here, before the working folder is
 			' emptied or the user parameters are saved.
-			If oReturnStateMachine.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If oReturnStateMachine.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString(), ROUTINE_NAME)
 				Return oReturnStateMachine
 			End If
@@ -209,7 +209,7 @@ Friend Class AU3x8805
 			' The checks run in this order and stop at the first non-Ready state, so only the
 			' first failing check is reported.
 			oReturnStateMachine = My.Component.PreTest.CommonTasks(Resources, False)
-			If oReturnStateMachine.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If oReturnStateMachine.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString(), ROUTINE_NAME)
 				Return oReturnStateMachine
 			End If
@@ -217,26 +217,26 @@ Friend Class AU3x8805
 			My.Component.ApplicationManager.Activate()
 
 			oReturnStateMachine = My.Component.PreTest.GetDocument(Resources, document, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-			If oReturnStateMachine.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If oReturnStateMachine.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString(), ROUTINE_NAME)
 				Return oReturnStateMachine
 			End If
 
 			oReturnStateMachine = My.Component.PreTest.IsDocumentActive(Resources, document)
-			If oReturnStateMachine.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If oReturnStateMachine.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString(), ROUTINE_NAME)
 				Return oReturnStateMachine
 			End If
 
 			oReturnStateMachine = My.Component.PreTest.ViewIncorrect(Resources)
-			If oReturnStateMachine.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If oReturnStateMachine.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString(), ROUTINE_NAME)
 				Return oReturnStateMachine
 			End If
 
 			' These bookmark names must exist in the exercise document copied in Init.
 			oReturnStateMachine = My.Component.PreTest.BookmarkExists(Resources, document, "e01", "s01", "t01")
-			If oReturnStateMachine.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If oReturnStateMachine.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString(), ROUTINE_NAME)
 				Return oReturnStateMachine
 			End If
@@ -271,13 +271,13 @@ Friend Class AU3x8805
 			Dim oReturnState As AssignedUnit.ReadyState
 
 			oReturnState = My.Component.TestComplete.CommonTasks(Resources, False)
-			If oReturnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If oReturnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				' Only an aborted test closes the files in the working and templates folders.
 				' If that close fails, its state is returned instead of TestAborted. Other
 				' non-Ready states return without closing files or restoring settings.
-				If oReturnState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.TestAborted Then
-					Dim result As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplatesFolder(Resources, False), Resources)
-					If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+				If oReturnState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+					Dim result As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFolder(Resources, False), Resources)
+					If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 						TraceHelp.FinTrace(Me.GetType.ToString(), ROUTINE_NAME)
 						Return result
 					End If
@@ -292,21 +292,21 @@ Friend Class AU3x8805
 			My.Component.TestComplete.CloseWorkingFile(Resources, 1)
 
 			oReturnState = My.Component.TestComplete.CloseOtherFiles(Resources)
-			If oReturnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If oReturnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString(), ROUTINE_NAME)
 				Return oReturnState
 			End If
 
 			My.Component.TestComplete.RestoreUserParameters(oUserParameters)
 
-			oReturnState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplatesFolder(Resources, False), Resources)
-			If oReturnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			oReturnState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFolder(Resources, False), Resources)
+			If oReturnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString(), ROUTINE_NAME)
 				Return oReturnState
 			End If
 
 			oReturnState = My.Component.TestComplete.FinalTasks(Resources)
-			If oReturnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If oReturnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString(), ROUTINE_NAME)
 				Return oReturnState
 			End If

@@ -14,7 +14,7 @@ Imports TC = TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.My.Co
 ''' Ready.
 ''' </summary>
 Friend Class AU3x8806
-    Inherits EEMCOAT.AssignedUnitModel
+    Inherits AssignedUnitModel
 
 #Region "Enumérations"
     ''' <summary>
@@ -85,7 +85,7 @@ Friend Class AU3x8806
 
             ' On an early return the source folder is not emptied and userParameters stays unset,
             ' yet Init and TestComplete both read it.
-            If oReadyState.ReadyState <> EEMCL1.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If oReadyState.ReadyState <> EEMCL1.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Trace de fin
                 EEMCOAT.TraceHelp.FinTrace(Me.GetType().ToString(), NameOf(PreInit))
                 PreInit = oReadyState
@@ -94,7 +94,7 @@ Friend Class AU3x8806
 
             '-------------------------------------------------------------
             ' Vider le dossier source Jalralor
-            EEMCL1.Component.FileSystem.EmptyTheFolder(Me.Paths.Source(Resources))
+            EEMCL1.Component.FileSystem.EmptyTheFolder(Me.Paths.SourceFolder(Resources))
 
             '   Effectue les tâches communes à tous les preinit de Word
             MM.PreInit.CommonTasks(Resources.ApplicationProcessName, Resources)
@@ -203,7 +203,7 @@ Friend Class AU3x8806
             '   --- Exécuter le Pretest commun à tous les types d’assemblage ---------
             oReadyState = MM.PreTest.CommonTasks(Resources, False)
             ' Si l’état du Pretest commun est erreur ou nécessitant une validation
-            If oReadyState.ReadyState <> EEMCL1.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If oReadyState.ReadyState <> EEMCL1.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Trace de fin
                 EEMCOAT.TraceHelp.FinTrace(Me.GetType().ToString(), NameOf(PreTest))
                 PreTest = oReadyState
@@ -214,7 +214,7 @@ Friend Class AU3x8806
 
             ' --------- Récupérer le document suivant -------
             oReadyState = MM.PreTest.GetDocument(Resources, document, Me.Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Me.Paths)
-            If oReadyState.ReadyState <> EEMCL1.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If oReadyState.ReadyState <> EEMCL1.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Trace de fin
                 EEMCOAT.TraceHelp.FinTrace(Me.GetType().ToString(), NameOf(PreTest))
                 PreTest = oReadyState
@@ -223,7 +223,7 @@ Friend Class AU3x8806
 
             ' --------- Vérifier que le document est actif -------
             oReadyState = MM.PreTest.IsDocumentActive(Resources, document)
-            If oReadyState.ReadyState <> EEMCL1.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If oReadyState.ReadyState <> EEMCL1.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Trace de fin
                 EEMCOAT.TraceHelp.FinTrace(Me.GetType().ToString(), NameOf(PreTest))
                 PreTest = oReadyState
@@ -232,7 +232,7 @@ Friend Class AU3x8806
 
             ' --------- Vérification de la vue du document -------
             oReadyState = MM.PreTest.ViewIncorrect(Resources)
-            If oReadyState.ReadyState <> EEMCL1.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If oReadyState.ReadyState <> EEMCL1.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Trace de fin
                 EEMCOAT.TraceHelp.FinTrace(Me.GetType().ToString(), NameOf(PreTest))
                 PreTest = oReadyState
@@ -242,7 +242,7 @@ Friend Class AU3x8806
             ' The exercise file must contain all three bookmarks, or the state is not Ready.
             ' Renaming a bookmark in the file requires the same change here.
             oReadyState = MM.PreTest.BookmarkExists(Resources, document, New String() {"e01", "s01", "t01"})
-            If oReadyState.ReadyState <> EEMCL1.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If oReadyState.ReadyState <> EEMCL1.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Trace de fin
                 EEMCOAT.TraceHelp.FinTrace(Me.GetType().ToString(), NameOf(PreTest))
                 PreTest = oReadyState
@@ -289,14 +289,14 @@ Friend Class AU3x8806
             '=============================================================
             '   effectuer le Testcomplete commun à tous les types d’AU Word
             readyState = TC.CommonTasks(Resources, False)
-            If readyState.ReadyState <> EEMCL1.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> EEMCL1.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only an Error state triggers closing the folder files. Any other non-Ready state
                 ' returns with the files left open.
-                If readyState.ReadyState = EEMCL1.AssignedUnit.ReadyState.EnuReadyState.[Error] Then
+                If readyState.ReadyState = EEMCL1.AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     '   Fermer tous les fichiers d'Jalralor
-                    Dim reaystate1 = TC.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Resources), Me.Paths.Source(Resources), Me.Resources)
+                    Dim reaystate1 = TC.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Resources), Me.Paths.SourceFolder(Resources), Me.Resources)
                     ' If closing fails, its state is returned in place of the Error state.
-                    If reaystate1.ReadyState <> EEMCL1.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                    If reaystate1.ReadyState <> EEMCL1.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         EEMCOAT.TraceHelp.FinTrace(Me.GetType().ToString(), NameOf(TestComplete))
                         Return reaystate1
                     End If
@@ -315,7 +315,7 @@ Friend Class AU3x8806
             '   fermer tous les fichiers autres que le fichier d’exercice
             readyState = TC.CloseOtherFiles(Resources)
             ' Returning here skips restoring the user settings and closing the folder files.
-            If readyState.ReadyState <> EEMCL1.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> EEMCL1.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Trace de fin
                 EEMCOAT.TraceHelp.FinTrace(Me.GetType().ToString(), NameOf(TestComplete))
                 Return readyState
@@ -325,8 +325,8 @@ Friend Class AU3x8806
             TC.RestoreUserParameters(userParameters)
 
             '   Fermer tous les fichiers d’Jalralor
-            readyState = TC.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Resources), Me.Paths.Source(Resources), Me.Resources)
-            If readyState.ReadyState <> EEMCL1.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            readyState = TC.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Resources), Me.Paths.SourceFolder(Resources), Me.Resources)
+            If readyState.ReadyState <> EEMCL1.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Trace de fin
                 EEMCOAT.TraceHelp.FinTrace(Me.GetType().ToString(), NameOf(TestComplete))
                 Return readyState
@@ -334,7 +334,7 @@ Friend Class AU3x8806
 
             'Exécuter les tâches finales propres a chaque type d’UnitCommands
             readyState = TC.FinalTasks(Resources)
-            If readyState.ReadyState <> EEMCL1.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> EEMCL1.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Trace de fin
                 EEMCOAT.TraceHelp.FinTrace(Me.GetType().ToString(), NameOf(TestComplete))
                 Return readyState

@@ -68,7 +68,7 @@ Friend Class AU3x8807
             End If
 
             'On vide le répertoire de travail de l'UA
-            My.Component.FileSystem.EmptyTheFolder(Paths.WorkingFolder(Resources))
+            Client.Plugin.Base.Component.FileSystem.EmptyTheFolder(Paths.WorkingFolder(Resources))
 
             'On verifie s'il existe des Instances Word Non désirat , dans le cas ou il existerait 
             'une Instance non désiré onverifiera qu'elle est conforme aux Instances désiré
@@ -106,7 +106,7 @@ Friend Class AU3x8807
             ' in PreTest. Both must name the same file.
             fileInfo = New FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
             Folders.FileInfosList.Add(fileInfo)
-            My.Component.FileSystem.FileCopy(Folders)
+            Client.Plugin.Base.Component.FileSystem.FileCopy(Folders)
 
             'Open working file 
             Me.document = My.Component.ApplicationManager.Application.Documents.Open(Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")))
@@ -220,12 +220,12 @@ Friend Class AU3x8807
         Return MyBase.PreTest()
     End Function
 
-    Public Overrides Function Test(ByRef result As Interfaces.AssignedUnit.Result) As AssignedUnit.ReadyState
+    Public Overrides Function Test(ByRef result As Client.Plugin.Interfaces.AssignedUnit.Result) As AssignedUnit.ReadyState
         TraceHelp.DebutTrace(Me.GetType.ToString, "Test")
 
         ' Visual Basic ignores case, so Result and result are the same ByRef parameter. A new
         ' object is created so no score or message from an earlier call carries over.
-        Result = New Interfaces.AssignedUnit.Result
+        Result = New Client.Plugin.Interfaces.AssignedUnit.Result
 
         Try
 
@@ -236,7 +236,7 @@ Friend Class AU3x8807
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
                 ' Failing the exercise is a graded outcome, not an error, so it still reports
                 ' RSReadyOk. The Finally block below still runs on this return.
-                Return New ReadyState(ReadyState.enuReadyState.RSReadyOk)
+                Return New ReadyState(ReadyState.enuReadyState.Ok)
             End If
 
             'Vérification du nombre de notes
@@ -244,7 +244,7 @@ Friend Class AU3x8807
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_A")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return New ReadyState(ReadyState.enuReadyState.RSReadyOk)
+                Return New ReadyState(ReadyState.enuReadyState.Ok)
             Else
                 result.Score = 100
                 result.Message = Resources.HtmlWellDone
@@ -265,7 +265,7 @@ Friend Class AU3x8807
             Me.document = Nothing
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New ReadyState(ReadyState.enuReadyState.RSReadyOk)
+        Return New ReadyState(ReadyState.enuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As AssignedUnit.ReadyState
@@ -279,9 +279,9 @@ Friend Class AU3x8807
 
                 ' Only RSReadyOnError triggers the forced closing. Any other state is returned as
                 ' it is, and none of the restore steps below run in this branch.
-                If objReadyState.ReadyState = ReadyState.enuReadyState.RSReadyOnError Then
+                If objReadyState.ReadyState = ReadyState.enuReadyState.Ko Then
                     'S'il existe des instances non desiré , Closse Tout les fichiers dans tout les repetoires de l'UA
-                    objReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFilePath(Resources), Resources)
+                    objReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFolder(Resources), Resources)
                     If objReadyState.ReadyState <> 1 Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return objReadyState
@@ -309,7 +309,7 @@ Friend Class AU3x8807
             My.Component.TestComplete.RestoreUserParameters(userParameters)
 
             'Ferme les Instance Winword qui sont Lancé par l'UA dans le cas ou elle ne serais pas correctement fermé
-            objReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFilePath(Resources), Resources)
+            objReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFolder(Resources), Resources)
             If objReadyState.ReadyState <> 1 Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return objReadyState

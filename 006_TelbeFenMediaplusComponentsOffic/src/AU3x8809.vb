@@ -69,7 +69,7 @@ Friend Class AU3x8809
             ' On an invalid application, the method returns before the folders are emptied and
             ' before userParameters is set.
             Dim oReturn As Base.AssignedUnit.ReadyState = My.Component.PreInit.IsValidApplication(Resources)
-            If oReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If oReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return oReturn
             End If
@@ -195,7 +195,7 @@ Friend Class AU3x8809
 
         Try
             Dim oReturn As Base.AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks(Resources, False)
-            If oReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If oReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oReturn
             End If
@@ -205,35 +205,35 @@ Friend Class AU3x8809
 
             'Et prend le document dans Words.
             oReturn = My.Component.PreTest.GetDocument(Resources, document, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If oReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If oReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oReturn
             End If
 
             'On vérifie si le document est actif.
             oReturn = My.Component.PreTest.IsDocumentActive(Resources, document)
-            If oReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If oReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oReturn
             End If
 
             'Protéger l'affichage.
             oReturn = My.Component.PreTest.ViewIncorrect(Resources)
-            If oReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If oReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oReturn
             End If
 
             'On vérifie les signets dans le document.
             oReturn = My.Component.PreTest.BookmarkExists(Resources, document, New String() {bookmarkNames.MacNeice.ToString, bookmarkNames.OBrien.ToString, bookmarkNames.Yeats.ToString})
-            If oReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If oReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oReturn
             End If
 
             'Vérifie si les paragraphes ont été modifiés.
             oReturn = My.Component.PreTest.IsNumberparagraphOK(Resources, document, documentManager)
-            If oReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If oReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oReturn
             End If
@@ -270,7 +270,7 @@ Friend Class AU3x8809
                 result.Message = Resources.GetStringValue("Html_Response_SRF")
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.ReadyOk)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             ' With more than one field, no single field can be graded, so any extra field
             ' fails the step.
@@ -279,7 +279,7 @@ Friend Class AU3x8809
                 result.Message = Resources.GetStringValue("Html_Response_E")
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_E")
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.ReadyOk)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'Vérifie que c'est un champ ou un signet.
@@ -288,7 +288,7 @@ Friend Class AU3x8809
                 result.Message = Resources.GetStringValue("Html_Response_B")
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.ReadyOk)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Spaces are stripped so the bookmark name starts at a fixed index. For example, "
@@ -312,7 +312,7 @@ Friend Class AU3x8809
                 result.Message = Resources.GetStringValue("Html_Response_C")
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.ReadyOk)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'On vérifie si le texte en avant du champ et le champ lui-même sont sur la même ligne.
@@ -321,7 +321,7 @@ Friend Class AU3x8809
                 result.Message = Resources.GetStringValue("Html_Response_D")
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.ReadyOk)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'Tout a réussi.
@@ -344,7 +344,7 @@ Friend Class AU3x8809
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.ReadyOk)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -355,13 +355,13 @@ Friend Class AU3x8809
 
             'Les tâches communes à TOUTES les AU.
             Dim oReturn As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Resources, False)
-            If oReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If oReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On a fatal error without an abort button, the work folders are closed before
                 ' returning. If closing fails, its state is returned instead of the original
                 ' one.
-                If oReturn.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.FatalErrorWithoutAbortButton Then
+                If oReturn.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim closeReturn As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources), Resources)
-                    If closeReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+                    If closeReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return closeReturn
                     End If
@@ -379,7 +379,7 @@ Friend Class AU3x8809
 
             'On ferme les autres fichiers (ht** par exemple).
             oReturn = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If oReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If oReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return oReturn
             End If
@@ -389,14 +389,14 @@ Friend Class AU3x8809
 
             'On ferme tous les fichiers du dossier JalralorWork et le dossier Enisample.
             oReturn = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources), Resources)
-            If oReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If oReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return oReturn
             End If
 
             'Les tâches finales communes à TOUTES les AU.
             oReturn = My.Component.TestComplete.FinalTasks(Resources)
-            If oReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If oReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return oReturn
             End If

@@ -67,7 +67,7 @@ Friend Class AU3x8810
             ' If the application is not valid, the folder is not emptied and no settings are
             ' saved.
             Dim rsInitialisation As AssignedUnit.ReadyState = My.Component.PreInit.IsValidApplication(Me.Resources)
-            If rsInitialisation.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If rsInitialisation.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return rsInitialisation
             End If
@@ -182,7 +182,7 @@ Friend Class AU3x8810
             ' Each check returns the first non-Ready state at once. Later checks do not run, and
             ' the base PreTest is reached only when all of them are Ready.
             Dim rsPreTest As AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks(Me.Resources, False)
-            If rsPreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If rsPreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rsPreTest
             End If
@@ -191,19 +191,19 @@ Friend Class AU3x8810
             My.Component.ApplicationManager.Activate()
 
             rsPreTest = My.Component.PreTest.GetDocument(Me.Resources, Me.document, Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Me.Paths)
-            If rsPreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If rsPreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rsPreTest
             End If
 
             rsPreTest = My.Component.PreTest.IsDocumentActive(Me.Resources, Me.document)
-            If rsPreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If rsPreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rsPreTest
             End If
 
             rsPreTest = My.Component.PreTest.ViewIncorrect(Me.Resources)
-            If rsPreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If rsPreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rsPreTest
             End If
@@ -213,7 +213,7 @@ Friend Class AU3x8810
             Dim DumptyBookmarNames() As String = New String() {"s01", ResourceManager.Bookmarks.MacNeice.ToString, ResourceManager.Bookmarks.OBrien.ToString,
                                                                ResourceManager.Bookmarks.Yeats.ToString, Me.Resources.GetBaseStringValue("var_bookmarkInfo_Name")}
             rsPreTest = My.Component.PreTest.BookmarkExists(Me.Resources, Me.document, DumptyBookmarNames)
-            If rsPreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If rsPreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rsPreTest
             End If
@@ -245,11 +245,11 @@ Friend Class AU3x8810
             ' A Warning from the common checks still closes the files left in the working and
             ' exercise folders. The Warning itself is then returned unless that closing fails. Any
             ' non-Ready state skips restoring the document and user settings.
-            If rsTestComplete.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If rsTestComplete.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
-                If rsTestComplete.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Warning Then
+                If rsTestComplete.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim closeFile As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths(Me.Resources, False), Me.Resources)
-                    If closeFile.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                    If closeFile.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return closeFile
                     End If
@@ -266,7 +266,7 @@ Friend Class AU3x8810
             My.Component.TestComplete.CloseWorkingFile(Me.Resources, 1)
 
             rsTestComplete = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If rsTestComplete.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If rsTestComplete.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return rsTestComplete
             End If
@@ -277,14 +277,14 @@ Friend Class AU3x8810
             ' Runs only after the user's settings are restored. A non-Ready state here skips the
             ' final tasks.
             rsTestComplete = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths(Me.Resources, False), Me.Resources)
-            If rsTestComplete.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If rsTestComplete.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return rsTestComplete
             End If
 
             'Final tasks
             rsTestComplete = My.Component.TestComplete.FinalTasks(Me.Resources)
-            If rsTestComplete.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If rsTestComplete.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return rsTestComplete
             End If

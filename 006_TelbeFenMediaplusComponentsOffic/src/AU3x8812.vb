@@ -76,7 +76,7 @@ Partial Friend Class AU3x8812
 
             'Vérification que l'application initiale est valide.
             enuReadyState = My.Component.PreInit.IsValidApplication(Me.Resources)
-            If enuReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If enuReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return enuReadyState
             End If
@@ -287,7 +287,7 @@ Partial Friend Class AU3x8812
             ' The checks run in this order and stop at the first non-success state, which is
             ' returned unchanged. Later checks rely on the document found by GetDocument.
             enuReadyState = My.Component.PreTest.CommonTasks(Me.Resources, False)
-            If enuReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If enuReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return enuReadyState
             End If
@@ -297,19 +297,19 @@ Partial Friend Class AU3x8812
             My.Component.ApplicationManager.Activate()
 
             enuReadyState = My.Component.PreTest.GetDocument(Me.Resources, document, Paths.WorkingFile(Me.Resources, CType(Me.Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1")), Paths)
-            If enuReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If enuReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return enuReadyState
             End If
 
             enuReadyState = My.Component.PreTest.IsDocumentActive(Me.Resources, document)
-            If enuReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If enuReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return enuReadyState
             End If
 
             enuReadyState = My.Component.PreTest.ViewIncorrect(Me.Resources)
-            If enuReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If enuReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return enuReadyState
             End If
@@ -317,7 +317,7 @@ Partial Friend Class AU3x8812
             ' The blank source file must hold all five bookmarks, s01 to s05. If any of them
             ' is renamed or removed in that file, this check fails before any scoring.
             enuReadyState = My.Component.PreTest.BookmarkExists(Me.Resources, document, New String() {"s01", "s02", "s03", "s04", "s05"})
-            If enuReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If enuReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return enuReadyState
             End If
@@ -325,13 +325,13 @@ Partial Friend Class AU3x8812
             ' Runs only once the document is found and active, the view is right and all five
             ' bookmarks exist.
             enuReadyState = CountParagraphOk(Me.Resources, document)
-            If enuReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If enuReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return enuReadyState
             End If
 
             enuReadyState = StyleParagraphOk(Me.Resources, document)
-            If enuReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If enuReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return enuReadyState
             End If
@@ -388,13 +388,13 @@ Partial Friend Class AU3x8812
             Dim ErrorNotifyEnuReadyState As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
 
             enuReadyState = My.Component.TestComplete.CommonTasks(Me.Resources, False)
-            If enuReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If enuReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only a Fail state closes the working files before returning. If that close
                 ' does not succeed, its state is returned instead of the Fail. Any other
                 ' non-success state returns with the files left as they are.
-                If enuReadyState.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Fail Then
+                If enuReadyState.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     ErrorNotifyEnuReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Me.Resources), Paths(Me.Resources, False), Me.Resources)
-                    If ErrorNotifyEnuReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success Then
+                    If ErrorNotifyEnuReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return ErrorNotifyEnuReadyState
                     End If
@@ -415,7 +415,7 @@ Partial Friend Class AU3x8812
             ' On failure this returns before RestoreUserParameters and
             ' CloseAllFilesInJalralorFolders run, so the saved user parameters are not
             ' restored on this path.
-            If enuReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If enuReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return enuReadyState
             End If
@@ -425,7 +425,7 @@ Partial Friend Class AU3x8812
 
             'Fermeture des fichiers du dossier Vierges.
             enuReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Me.Resources), Paths(Me.Resources, False), Me.Resources)
-            If enuReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If enuReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return enuReadyState
             End If
@@ -434,7 +434,7 @@ Partial Friend Class AU3x8812
             enuReadyState = My.Component.TestComplete.FinalTasks(Me.Resources)
             ' FinalTasks is the last step. Its non-success state is returned as is; only on
             ' success does the base TestComplete result follow.
-            If enuReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If enuReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return enuReadyState
             End If

@@ -222,12 +222,12 @@ Friend Class AU3x8814
         Return MyBase.PreTest()
     End Function
 
-    Public Overrides Function Test(ByRef result As AssignedUnit.Result) As AssignedUnit.ReadyState
+    Public Overrides Function Test(ByRef result As Result) As AssignedUnit.ReadyState
         Tools.TraceHelp.DebutTrace(Me.GetType().ToString(), "Test")
 
         ' The result is replaced before the Try, so the ByRef caller never sees a previous
         ' run's result, even if grading throws.
-        result = New AssignedUnit.Result()
+        result = New Result()
 
 
         Try
@@ -281,7 +281,7 @@ Fin:
                 ' On Retry the files are left open so the user can try again. Any other
                 ' failure closes everything in the working folders first. If that close fails,
                 ' its state is returned instead of the original one.
-                If iRet.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Retry Then
+                If iRet.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim _iret As AssignedUnit.ReadyState
                     _iret = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(resources), Me.Paths(resources), resources)
                     If _iret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then

@@ -67,7 +67,7 @@ Friend Class AU3x8815
             ' The application is checked before the folder is emptied, so a non-ready state
             ' leaves the folder as it was.
             Dim ReadyState As AssignedUnit.ReadyState = My.Component.PreInit.IsValidApplication(Me.Resources)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.eReady Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, System.Reflection.MethodInfo.GetCurrentMethod.Name)
                 Return ReadyState
             End If
@@ -180,7 +180,7 @@ Friend Class AU3x8815
 
         Try
             Dim ReadyState As AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks(Me.Resources, False)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.eReady Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, System.Reflection.MethodInfo.GetCurrentMethod.Name)
                 Return ReadyState
             End If
@@ -191,18 +191,18 @@ Friend Class AU3x8815
 
             ReadyState = My.Component.PreTest.GetDocument(Me.Resources, document, Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Me.Paths)
 
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.eReady Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, System.Reflection.MethodInfo.GetCurrentMethod.Name)
                 Return ReadyState
             End If
             ReadyState = My.Component.PreTest.IsDocumentActive(Me.Resources, Me.document)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.eReady Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, System.Reflection.MethodInfo.GetCurrentMethod.Name)
                 Return ReadyState
             End If
             ' The opened document must carry the bookmarks e01 and s01.
             ReadyState = My.Component.PreTest.BookmarkExists(Me.Resources, document, New String() {"e01", "s01"})
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.eReady Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, System.Reflection.MethodInfo.GetCurrentMethod.Name)
                 Return ReadyState
             End If
@@ -225,13 +225,13 @@ Friend Class AU3x8815
         TraceHelp.DebutTrace(Me.GetType.ToString, System.Reflection.MethodInfo.GetCurrentMethod.Name)
         Try
             Dim ReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Me.Resources, False)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.eReady Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' An ePass state still closes the files in both working folders. If that close
                 ' is not ready, its state is returned instead of ePass. Other non-ready states
                 ' return without closing files or restoring settings.
-                If ReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.ePass Then
+                If ReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim state2 As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths(Me.Resources, False), Me.Resources)
-                    If state2.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.eReady Then
+                    If state2.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, System.Reflection.MethodInfo.GetCurrentMethod.Name)
                         Return state2
                     End If
@@ -246,7 +246,7 @@ Friend Class AU3x8815
             My.Component.TestComplete.CloseWorkingFile(Me.Resources, 1)
 
             ReadyState = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.eReady Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, System.Reflection.MethodInfo.GetCurrentMethod.Name)
                 Return ReadyState
             End If
@@ -257,13 +257,13 @@ Friend Class AU3x8815
             ' This uses the same folder pair as the ePass branch, and the same folder that
             ' PreInit empties.
             ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths(Me.Resources, False), Me.Resources)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.eReady Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, System.Reflection.MethodInfo.GetCurrentMethod.Name)
                 Return ReadyState
             End If
 
             ReadyState = My.Component.TestComplete.FinalTasks(Me.Resources)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.eReady Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, System.Reflection.MethodInfo.GetCurrentMethod.Name)
                 Return ReadyState
             End If

@@ -48,12 +48,12 @@ Private Enum enuExceptionNumber As Integer
             Dim ReadyState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.PreInit.IsValidApplication(Resources)
             ' On a non-Ready result the folder is not emptied and userParameters is never
             ' assigned.
-            If ReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return ReadyState
             End If
             'Etape 2 : On vide le répertoire de travail au cas où.
-            Client.Plugin.Base.Component.FileSystem.EmptyTheFolder(Paths.ProcessFolder(Resources, False))
+            Client.Plugin.Base.Component.FileSystem.EmptyTheFolder(Paths.SourceFolder(Resources, False))
             'Etape 3 : On ferme tous les documents déjà ouverts
             My.Component.PreInit.CommonTasks(Resources.ApplicationProcessName, Resources, Nothing)
             'Etape 4: Sauvegarder les parametres utilisateurs
@@ -203,7 +203,7 @@ Private Enum enuExceptionNumber As Integer
 
             'Etape 1 : Fermer tous les documents ouverts sauf Mediaplus tel que défini dans le résultat de la fonction QueryTestBegin
             ReadyState = My.Component.PreTest.CommonTasks(Resources, False)
-            If ReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyState
             End If
@@ -211,19 +211,19 @@ Private Enum enuExceptionNumber As Integer
             My.Component.ApplicationManager.Activate()
             'Etape 3 : Récupérer le document
             ReadyState = My.Component.PreTest.GetDocument(Resources, document, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If ReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyState
             End If
             'Etape 4 : Vérifier que le document est actif
             ReadyState = My.Component.PreTest.IsDocumentActive(Resources, document)
-            If ReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyState
             End If
             'Etape 5 : Vérifier que la vue retournée est bien la vue “Mise en page”
             ReadyState = My.Component.PreTest.ViewIncorrect(Resources)
-            If ReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyState
             End If
@@ -231,13 +231,13 @@ Private Enum enuExceptionNumber As Integer
             ' and t03, which InitComplete uses.
             Dim bookmarks() As String = {"e01", "e02", "s01", ResourceManager.Bookmarks.MacNeice.ToString, ResourceManager.Bookmarks.OBrien.ToString, ResourceManager.Bookmarks.Yeats.ToString, Resources.GetBaseStringValue("var_bookmarkInfo_Name"), "t01", "t02", "t03"}
             ReadyState = My.Component.PreTest.BookmarkExists(Resources, document, bookmarks)
-            If ReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyState
             End If
             'Etape 6 : Compter le nombre de table des matières
             ReadyState = My.Component.PreTest.CountTableOfContents(Resources, document)
-            If ReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyState
             End If
@@ -276,14 +276,14 @@ Private Enum enuExceptionNumber As Integer
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             If intCitation > 1 Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' A quote field is rejected before any source lookup, with its own response.
@@ -291,7 +291,7 @@ Private Enum enuExceptionNumber As Integer
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_E")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_E")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Source stays Nothing until this call fills it ByRef. The XML checks below run
@@ -300,7 +300,7 @@ Private Enum enuExceptionNumber As Integer
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_F")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_F")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'La source n'est pas la bonne
@@ -308,7 +308,7 @@ Private Enum enuExceptionNumber As Integer
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Both sides are lowercased, so case is ignored, but the element order and the
@@ -319,7 +319,7 @@ Private Enum enuExceptionNumber As Integer
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_D")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' The score is 100 only when every check above passes. Each failure scores 0, with
@@ -347,7 +347,7 @@ Private Enum enuExceptionNumber As Integer
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
         ' Ready describes the phase, not the learner's answer. A failing answer also returns
         ' Ready, with its score in result.
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
     ''' <summary>
     ''' Fonction permettant de vérifier que la source reliée à la citation est bien la bonne.
@@ -395,14 +395,14 @@ Private Enum enuExceptionNumber As Integer
 
             'Etape 1 : Fermer tous les documents ouverts sauf Mediaplus tel que défini dans le résultat de la fonction QueryTestBegin
             ReadyState = My.Component.TestComplete.CommonTasks(Resources, False)
-            If ReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only NotReady triggers closing the files in the working and process folders.
                 ' Other non-Ready states are returned without cleanup. If the close itself is
                 ' not Ready, its state is returned instead of the original one.
-                If ReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.NotReady Then
+                If ReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     'Erreur => On ferme les fichiers des répertoires de travail.
-                    Dim CloseReadyState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.ProcessFolder(Resources, False), Resources)
-                    If CloseReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                    Dim CloseReadyState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFolder(Resources, False), Resources)
+                    If CloseReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return CloseReadyState
                     End If
@@ -417,21 +417,21 @@ Private Enum enuExceptionNumber As Integer
 
             'Etape 4 : Fermer tous les fichiers autres que Mediaplus
             ReadyState = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If ReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return ReadyState
             End If
             'Etape 5 : Restaurer les paramètres utilisateurs
             My.Component.TestComplete.RestoreUserParameters(userParameters)
             'Etape 6 : Fermer tous les documents dans les répertoires de travail si nécessaire
-            ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.ProcessFolder(Resources, False), Resources)
-            If ReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFolder(Resources, False), Resources)
+            If ReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return ReadyState
             End If
             'Etape 7 : Executer les tâches terminales
             ReadyState = My.Component.TestComplete.FinalTasks(Resources)
-            If ReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return ReadyState
             End If
@@ -450,4 +450,39 @@ Private Enum enuExceptionNumber As Integer
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete
     End Function
+    ''' <summary>
+    ''' Le fichier de travail (File_DestinationName_1) est fermé sans être enregistré.
+    ''' </summary>
+    Private Enum enuSaveChanges
+        NoSave = 1
+    End Enum
+
+    ''' <summary>
+    ''' Nombre de citations (champs CITATION ou QUOTE) du document ; field reçoit la dernière.
+    ''' </summary>
+    Private Function GetCitationCount(ByVal document As Document, ByRef field As Field) As Integer
+        TraceHelp.DebutTrace(Me.GetType.ToString, "GetCitationCount")
+        Try
+            Dim count As Integer = 0
+            For Each documentField As Field In document.Fields
+                If documentField.Type = WdFieldType.wdFieldCitation Or documentField.Type = WdFieldType.wdFieldQuote Then
+                    count += 1
+                    field = documentField
+                End If
+            Next
+            TraceHelp.FinTrace(Me.GetType.ToString, "GetCitationCount", "Retour : " & count)
+            Return count
+
+        Catch ex As WindowsApplicationException
+            TraceHelp.FinTrace(Me.GetType.ToString, "GetCitationCount")
+            Throw
+        Catch ex As Exception
+            Dim Except As New WindowsApplicationException("Une erreur est survenue durant le décompte des citations du point : " & Me.GetType.ToString, ex)
+            Except.ErrorNumber = enuExceptionNumber.AU3x8817_GetCitationCount_Error
+            Trace.TraceError("Error : " & Except.ToString)
+            TraceHelp.FinTrace(Me.GetType.ToString, "GetCitationCount")
+            Throw Except
+        End Try
+    End Function
+
 End Class

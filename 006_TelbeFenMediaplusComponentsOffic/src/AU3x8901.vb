@@ -55,7 +55,7 @@ Friend Class AU3x8901 : Inherits AssignedUnitModel
             ' The application check comes first, so a not-ready state returns before the working
             ' folder is emptied or any settings are saved.
             Dim ensReadyState As ReadyState = My.Component.PreInit.IsValidApplication(Resources)
-            If ensReadyState.ReadyState <> ReadyState.EnuReadyState.Yes Then
+            If ensReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return ensReadyState
             End If
@@ -98,14 +98,14 @@ Friend Class AU3x8901 : Inherits AssignedUnitModel
             fdiJalralorFolder.SourceFolder = Paths.SourceFilePath
             fdiJalralorFolder.DestinationFolder = Paths.WorkingFolder(Resources)
 
-            fiiJalralorFile = New PluginComponent.FileInfos(Resources.StringValue("File_SourceName_1"), Resources.StringValue("File_DestinationName_1"))
+            fiiJalralorFile = New PluginComponent.FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
             fdiJalralorFolder.FileInfosList.Add(fiiJalralorFile)
 
             ' The copy must finish before the Open below, which reads the copied file from the
             ' working folder rather than the source.
             PluginComponent.FileSystem.FileCopy(fdiJalralorFolder)
 
-            document = My.Component.ApplicationManager.Application.Documents.Open(Paths.WorkingFile(Resources, Resources.StringValue("File_DestinationName_1")))
+            document = My.Component.ApplicationManager.Application.Documents.Open(Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")))
             document.Activate()
 
             My.Component.Init.ManageInitialView(Paths)
@@ -162,7 +162,7 @@ Friend Class AU3x8901 : Inherits AssignedUnitModel
         Try
             ' A non-Yes state returns before Word is activated.
             Dim ensReadyState As ReadyState = My.Component.PreTest.CommonTasks(Resources, False)
-            If ensReadyState.ReadyState <> ReadyState.EnuReadyState.Yes Then
+            If ensReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ensReadyState
             End If
@@ -196,13 +196,13 @@ Friend Class AU3x8901 : Inherits AssignedUnitModel
         Tools.TraceHelp.DebutTrace(Me.GetType.ToString, "TestComplete")
         Try
             Dim ensReadyState As ReadyState = My.Component.TestComplete.CommonTasks(Resources, False)
-            If ensReadyState.ReadyState <> ReadyState.EnuReadyState.Yes Then
+            If ensReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' Only a No state triggers closing the files in the working and source folders;
                 ' any other non-Yes state is returned unchanged. If that close does not return
                 ' Yes, its state is returned instead of the original one.
-                If ensReadyState.ReadyState = ReadyState.EnuReadyState.No Then
-                    Dim ensReadyStateCloseAllFilesInJalralorFolders As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFilePath(Resources), Resources)
-                    If ensReadyStateCloseAllFilesInJalralorFolders.ReadyState <> ReadyState.EnuReadyState.Yes Then
+                If ensReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
+                    Dim ensReadyStateCloseAllFilesInJalralorFolders As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFolder(Resources), Resources)
+                    If ensReadyStateCloseAllFilesInJalralorFolders.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return ensReadyStateCloseAllFilesInJalralorFolders
                     End If
@@ -219,7 +219,7 @@ Friend Class AU3x8901 : Inherits AssignedUnitModel
             My.Component.TestComplete.CloseWorkingFile(Resources, 3)
 
             ensReadyState = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If ensReadyState.ReadyState <> ReadyState.EnuReadyState.Yes Then
+            If ensReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return ensReadyState
             End If
@@ -227,14 +227,14 @@ Friend Class AU3x8901 : Inherits AssignedUnitModel
             My.Component.TestComplete.RestoreUserParameters(userParameters)
 
             ' Runs after every restore. A non-Yes result stops the step before FinalTasks.
-            ensReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFilePath(Resources), Resources)
-            If ensReadyState.ReadyState <> ReadyState.EnuReadyState.Yes Then
+            ensReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFolder(Resources), Resources)
+            If ensReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return ensReadyState
             End If
 
             ensReadyState = My.Component.TestComplete.FinalTasks(Resources)
-            If ensReadyState.ReadyState <> ReadyState.EnuReadyState.Yes Then
+            If ensReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return ensReadyState
             End If
@@ -263,8 +263,8 @@ Friend Class AU3x8901 : Inherits AssignedUnitModel
         Dim doc As Microsoft.Office.Interop.Word.Document = Nothing
         Tools.TraceHelp.DebutTrace(Me.GetType.ToString, "GetBlogDocument")
         Try
-            Dim strTextFilename As String = Me.Paths.WorkingFolder(Me.Resources) & "\" & Me.Resources.StringValue("File_DestinationName_2")
-            Dim strBlogFilename As String = Me.Paths.WorkingFolder(Me.Resources) & "\" & Me.Resources.StringValue("File_DestinationName_3")
+            Dim strTextFilename As String = Me.Paths.WorkingFolder(Me.Resources) & "\" & Me.Resources.GetStringValue("File_DestinationName_2")
+            Dim strBlogFilename As String = Me.Paths.WorkingFolder(Me.Resources) & "\" & Me.Resources.GetStringValue("File_DestinationName_3")
             ' The file named File_DestinationName_2 wins whenever it exists in the working folder.
             ' Otherwise the File_DestinationName_3 file is opened. Either one opens hidden.
             If System.IO.File.Exists(strTextFilename) Then

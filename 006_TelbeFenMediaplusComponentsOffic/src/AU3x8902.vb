@@ -456,7 +456,7 @@ Partial Class AU3x8902
                 ' In the FalseOk case only the folder cleanup runs, and RestoreParamDocument and
                 ' RestoreUserParameters are skipped. The caller gets either the cleanup failure or
                 ' the FalseOk state itself.
-                If lrsReadyState.ReadyState = ReadyState.EnuReadyState.FalseOk Then
+                If lrsReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
                     Dim lrsCloseState As ReadyState
 
                     ' Fermer tous fichier ouvert dans les dossiers Jalralor 
@@ -562,5 +562,33 @@ Partial Class AU3x8902
     End Enum
 
 #End Region
+
+    ''' <summary>
+    ''' Vrai si le document enregistré par l'apprenant contient le texte attendu. Un document
+    ''' que Word n'avait pas déjà ouvert est refermé sans être modifié.
+    ''' </summary>
+    Private Function IsDocumentCorrect(ByVal fileName As String, ByVal textToFind As String) As Boolean
+        TraceHelp.DebutTrace(Me.GetType().ToString(), "IsDocumentCorrect")
+        Try
+            Dim wasOpen As Boolean = False
+            For Each openDocument As Microsoft.Office.Interop.Word.Document In My.Component.ApplicationManager.Application.Documents
+                If String.Equals(openDocument.FullName, System.IO.Path.GetFullPath(fileName), StringComparison.OrdinalIgnoreCase) Then wasOpen = True
+            Next
+            Dim checkedDocument As Microsoft.Office.Interop.Word.Document = My.Component.ApplicationManager.Application.Documents.Open(fileName)
+            Dim found As Boolean = checkedDocument.Content.Text.Contains(textToFind)
+            If Not wasOpen Then checkedDocument.Close(False)
+            TraceHelp.FinTrace(Me.GetType().ToString(), "IsDocumentCorrect", found.ToString)
+            Return found
+        Catch ex As WindowsApplicationException
+            TraceHelp.FinTrace(Me.GetType().ToString(), "IsDocumentCorrect")
+            Throw
+        Catch ex As Exception
+            Dim lexThrow As New WindowsApplicationException("Une erreur est survenue durant la vérification du document " & fileName & " de la classe : " & Me.GetType().ToString(), ex)
+            lexThrow.ErrorNumber = enuExceptionNumber.AU3x8902_IsDocumentCorrect_Error
+            Trace.TraceError("Error : " & lexThrow.ToString())
+            TraceHelp.FinTrace(Me.GetType().ToString(), "IsDocumentCorrect")
+            Throw lexThrow
+        End Try
+    End Function
 
 End Class

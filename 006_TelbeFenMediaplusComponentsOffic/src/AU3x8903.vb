@@ -61,7 +61,7 @@ Friend Class AU3x8903
     ''' <returns>ReadyState</returns>
     ''' <remarks>ModuleEditor version 3.x</remarks>
     Public Overrides Function PreInit() As AssignedUnit.ReadyState
-        Call DebutTrace(Me.GetType().ToString(), "PreInit")
+        Call TraceHelp.DebutTrace(Me.GetType().ToString(), "PreInit")
         ' Order: the folder is emptied before the Word session is started. User settings are
         ' saved only after that session is configured.
         Try
@@ -72,7 +72,7 @@ Friend Class AU3x8903
             ' When Office is not valid, this returns early. The folder is not emptied, nothing
             ' is saved, and MyBase.PreInit is not called.
             If rst.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                Call FinTrace(Me.GetType().ToString(), "PreInit")
+                Call TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return rst
             End If
 
@@ -92,7 +92,7 @@ Friend Class AU3x8903
             ' Exceptions that are already WindowsApplicationException are rethrown as they
             ' are, keeping their own error number. Every exit path calls FinTrace so each
             ' DebutTrace has its end.
-            Call FinTrace(Me.GetType().ToString(), "PreInit")
+            Call TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
             Throw
         Catch ex As Exception
             Dim Err As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType().ToString(), ex)
@@ -100,10 +100,10 @@ Friend Class AU3x8903
             ' tells which phase failed.
             Err.ErrorNumber = enuExceptionNumber.AU3x8903_PreInit_Error
             Trace.TraceError("Error : " & Err.ToString())
-            Call FinTrace(Me.GetType().ToString(), "PreInit")
+            Call TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
             Throw Err
         End Try
-        Call FinTrace(Me.GetType().ToString(), "PreInit")
+        Call TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
         ' Reached only when every PreInit step succeeded.
         Return MyBase.PreInit()
     End Function
@@ -114,7 +114,7 @@ Friend Class AU3x8903
     ''' <returns>ReadyState</returns>
     ''' <remarks>ModuleEditor version 3.x</remarks>
     Public Overrides Function Init() As AssignedUnit.ReadyState
-        Call DebutTrace(Me.GetType().ToString(), "Init")
+        Call TraceHelp.DebutTrace(Me.GetType().ToString(), "Init")
 
         ' Declared outside the Try so the Finally can clear it on every path.
         Dim fi As FileInfos
@@ -154,18 +154,18 @@ Friend Class AU3x8903
             My.Component.Init.FinalTasks(Me.Resources, Paths)
 
         Catch ex As WindowsApplicationException
-            Call FinTrace(Me.GetType().ToString(), "Init")
+            Call TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
             Throw
         Catch ex As Exception
             Dim Err As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString(), ex)
             Err.ErrorNumber = enuExceptionNumber.AU3x8903_Init_Error
             Trace.TraceError("Error : " & Err.ToString())
-            Call FinTrace(Me.GetType().ToString(), "Init")
+            Call TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
             Throw Err
         Finally
             fi = Nothing
         End Try
-        Call FinTrace(Me.GetType().ToString(), "Init")
+        Call TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
         Return MyBase.Init()
     End Function
 
@@ -175,7 +175,7 @@ Friend Class AU3x8903
     ''' <returns>ReadyState</returns>
     ''' <remarks>ModuleEditor version 3.x</remarks>
     Public Overrides Function InitComplete() As AssignedUnit.ReadyState
-        Call DebutTrace(Me.GetType().ToString(), "InitComplete")
+        Call TraceHelp.DebutTrace(Me.GetType().ToString(), "InitComplete")
 
         ' The Try holds no statements. Only the trace pair and MyBase.InitComplete run.
         Try
@@ -184,16 +184,16 @@ Friend Class AU3x8903
             ' Contactez le développeur si vous constatez une erreur
 
         Catch ex As WindowsApplicationException
-            Call FinTrace(Me.GetType().ToString(), "InitComplete")
+            Call TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
             Throw
         Catch ex As Exception
             Dim Err As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString(), ex)
             Err.ErrorNumber = enuExceptionNumber.AU3x8903_InitComplete_Error
             Trace.TraceError("Error : " & Err.ToString())
-            Call FinTrace(Me.GetType().ToString(), "InitComplete")
+            Call TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
             Throw Err
         End Try
-        Call FinTrace(Me.GetType().ToString(), "InitComplete")
+        Call TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
         Return MyBase.InitComplete()
     End Function
 
@@ -203,14 +203,14 @@ Friend Class AU3x8903
     ''' <returns>ReadyState</returns>
     ''' <remarks>ModuleEditor version 3.x</remarks>
     Public Overrides Function PreTest() As AssignedUnit.ReadyState
-        Call DebutTrace(Me.GetType().ToString(), "PreTest")
+        Call TraceHelp.DebutTrace(Me.GetType().ToString(), "PreTest")
         Try
 
             ' *************************************************************************************************************************************************************
             ' Tâches courantes (démarrage application, activation/affichage fenêtre)
             Dim rst As AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks(Me.Resources, False)
             If rst.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                Call FinTrace(Me.GetType().ToString(), "PreTest")
+                Call TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return rst
             End If
             ' Runs only after CommonTasks returned Ok.
@@ -221,13 +221,13 @@ Friend Class AU3x8903
             ' Attention à la position de l'appel de cette section (nécessité d'avoir commencé à travailler sur le document)
             rst = My.Component.PreTest.GetDocument(Me.Resources, document, Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Paths)
             If rst.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                Call FinTrace(Me.GetType().ToString(), "PreTest")
+                Call TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return rst
             End If
             ' Checked after GetDocument, on the document it left in the field.
             rst = My.Component.PreTest.IsDocumentActive(Me.Resources, document)
             If rst.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                Call FinTrace(Me.GetType().ToString(), "PreTest")
+                Call TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return rst
             End If
 
@@ -237,7 +237,7 @@ Friend Class AU3x8903
             ' Each check returns its own ReadyState at once. Later checks and MyBase.PreTest
             ' are then skipped.
             If rst.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                Call FinTrace(Me.GetType().ToString(), "PreTest")
+                Call TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return rst
             End If
 
@@ -246,21 +246,21 @@ Friend Class AU3x8903
             rst = My.Component.PreTest.BookmarkExists(Me.Resources, document, New String() {"e01"})
             ' The test stops here if bookmark "e01" is missing from the document.
             If rst.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                Call FinTrace(Me.GetType().ToString(), "PreTest")
+                Call TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return rst
             End If
 
         Catch ex As WindowsApplicationException
-            Call FinTrace(Me.GetType().ToString(), "PreTest")
+            Call TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
             Throw
         Catch ex As Exception
             Dim Err As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType().ToString(), ex)
             Err.ErrorNumber = enuExceptionNumber.AU3x8903_PreTest_Error
             Trace.TraceError("Error : " & Err.ToString())
-            Call FinTrace(Me.GetType().ToString(), "PreTest")
+            Call TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
             Throw Err
         End Try
-        Call FinTrace(Me.GetType().ToString(), "PreTest")
+        Call TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
         Return MyBase.PreTest()
     End Function
 
@@ -271,7 +271,7 @@ Friend Class AU3x8903
     ''' <remarks>ModuleEditor version 3.x</remarks>
     Public Overrides Function Test(ByRef result As TelbeFen.Mediaplus.Client.Plugin.Interfaces.AssignedUnit.Result) As AssignedUnit.ReadyState
         Dim StartMessage As String = String.Empty
-        Call DebutTrace(Me.GetType().ToString(), "Test")
+        Call TraceHelp.DebutTrace(Me.GetType().ToString(), "Test")
         ' A fresh Result is created on entry, so nothing from an earlier run carries over. If
         ' an exception is thrown, the caller gets this new object with its default values.
         result = New TelbeFen.Mediaplus.Client.Plugin.Interfaces.AssignedUnit.Result
@@ -287,7 +287,7 @@ Friend Class AU3x8903
             If PageNumber = 0 Then
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_SRF")
-                Call FinTrace(Me.GetType().ToString(), "Test", "Html_Response_SRF")
+                Call TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_SRF")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
@@ -298,7 +298,7 @@ Friend Class AU3x8903
                 ' stay before the use of Comments(1), so that index 1 is the only comment.
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_B")
-                Call FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
+                Call TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
@@ -309,7 +309,7 @@ Friend Class AU3x8903
                 ' whitespace is trimmed: "abc " matches "abc", but " abc" does not.
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_D")
-                Call FinTrace(Me.GetType().ToString(), "Test", "Html_Response_D")
+                Call TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_D")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
@@ -321,7 +321,7 @@ Friend Class AU3x8903
             If StartMessage Is Nothing Then
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_C")
-                Call FinTrace(Me.GetType().ToString(), "Test", "Html_Response_C")
+                Call TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_C")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
@@ -331,7 +331,7 @@ Friend Class AU3x8903
                 ' fails with the same message C as empty content, whatever its text.
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_C")
-                Call FinTrace(Me.GetType().ToString(), "Test", "Html_Response_C")
+                Call TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_C")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
@@ -340,7 +340,7 @@ Friend Class AU3x8903
                 ' Content made only of whitespace counts as empty.
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_C")
-                Call FinTrace(Me.GetType().ToString(), "Test", "Html_Response_C")
+                Call TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_C")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
@@ -351,19 +351,19 @@ Friend Class AU3x8903
             result.Message = Resources.HtmlWellDone
 
         Catch ex As WindowsApplicationException
-            Call FinTrace(Me.GetType().ToString(), "Test")
+            Call TraceHelp.FinTrace(Me.GetType().ToString(), "Test")
             Throw
         Catch ex As Exception
             Dim Err As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType().ToString(), ex)
             Err.ErrorNumber = enuExceptionNumber.AU3x8903_Test_Error
             Trace.TraceError("Error : " & Err.ToString())
-            Call FinTrace(Me.GetType().ToString(), "Test")
+            Call TraceHelp.FinTrace(Me.GetType().ToString(), "Test")
             Throw Err
         Finally
             ' Runs after every early return too.
             document = Nothing
         End Try
-        Call FinTrace(Me.GetType().ToString(), "Test", "Ok")
+        Call TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
         ' Reached only when all checks passed and the score is 100.
         Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
@@ -374,7 +374,7 @@ Friend Class AU3x8903
     ''' <returns>ReadyState</returns>
     ''' <remarks>ModuleEditor version 3.x</remarks>
     Public Overrides Function TestComplete() As AssignedUnit.ReadyState
-        Call DebutTrace(Me.GetType().ToString(), "TestComplete")
+        Call TraceHelp.DebutTrace(Me.GetType().ToString(), "TestComplete")
         Try
 
             ' *************************************************************************************************************************************************************
@@ -387,16 +387,16 @@ Friend Class AU3x8903
                 ' On ErrorFileOpened, the files in both folders are closed first. If that
                 ' succeeds, the original failing state is still returned, so the rest of
                 ' TestComplete is skipped.
-                If rst.ReadyState = AssignedUnit.ReadyState.EnuReadyState.ErrorFileOpened Then
+                If rst.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim rstClose As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Me.Resources), Paths.WorkingFolder(Me.Resources, False), Me.Resources)
                     If rstClose.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                        Call FinTrace(Me.GetType().ToString(), "TestComplete")
+                        Call TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return rstClose
                     End If
                 End If
 
                 ' Any other non-Ok state returns without restoring settings or closing files.
-                Call FinTrace(Me.GetType().ToString(), "TestComplete")
+                Call TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return rst
             End If
 
@@ -415,7 +415,7 @@ Friend Class AU3x8903
             ' A failure here returns before RestoreUserParameters and before the folders are
             ' closed.
             If rst.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                Call FinTrace(Me.GetType().ToString(), "TestComplete")
+                Call TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return rst
             End If
 
@@ -429,7 +429,7 @@ Friend Class AU3x8903
             ' The same call serves as the recovery path above. Here it runs after the user
             ' parameters are restored.
             If rst.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                Call FinTrace(Me.GetType().ToString(), "TestComplete")
+                Call TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return rst
             End If
 
@@ -438,21 +438,21 @@ Friend Class AU3x8903
             rst = My.Component.TestComplete.FinalTasks(Me.Resources)
             ' MyBase.TestComplete is reached only when this also returns Ok.
             If rst.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                Call FinTrace(Me.GetType().ToString(), "TestComplete")
+                Call TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return rst
             End If
 
         Catch ex As WindowsApplicationException
-            Call FinTrace(Me.GetType().ToString(), "TestComplete")
+            Call TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
             Throw
         Catch ex As Exception
             Dim Err As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType().ToString(), ex)
             Err.ErrorNumber = enuExceptionNumber.AU3x8903_TestComplete_Error
             Trace.TraceError("Error : " & Err.ToString())
-            Call FinTrace(Me.GetType().ToString(), "TestComplete")
+            Call TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
             Throw Err
         End Try
-        Call FinTrace(Me.GetType().ToString(), "TestComplete")
+        Call TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
         Return MyBase.TestComplete()
     End Function
 

@@ -63,7 +63,7 @@ Friend Class AU3x8904
             Dim lclsReadyState As AssignedUnit.ReadyState
 
             lclsReadyState = pTools.IsValidApplication(MyBase.Resources)
-            If lclsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If lclsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 auTools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return lclsReadyState
             End If
@@ -184,7 +184,7 @@ Friend Class AU3x8904
             Dim lclsReadyState As AssignedUnit.ReadyState
 
             lclsReadyState = tTools.CommonTasks(MyBase.Resources)
-            If lclsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If lclsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 auTools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return lclsReadyState
             End If
@@ -193,18 +193,18 @@ Friend Class AU3x8904
             ApplicationManager.Activate()
 
             lclsReadyState = tTools.GetDocument(MyBase.Resources, document, Paths.WorkingFile(Resources, MyBase.Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If lclsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If lclsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 auTools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return lclsReadyState
             End If
             lclsReadyState = tTools.IsDocumentActive(MyBase.Resources, document)
-            If lclsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If lclsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 auTools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return lclsReadyState
             End If
 
             lclsReadyState = tTools.ViewIncorrect(MyBase.Resources)
-            If lclsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If lclsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 auTools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return lclsReadyState
             End If
@@ -212,7 +212,7 @@ Friend Class AU3x8904
             ' The exercise must still contain bookmark "e01". A learner who deletes it gets a
             ' non-OK state rather than a grade.
             lclsReadyState = tTools.BookmarkExists(MyBase.Resources, document, New String() {"e01"})
-            If lclsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If lclsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 auTools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return lclsReadyState
             End If
@@ -249,7 +249,7 @@ Friend Class AU3x8904
                 result.Score = 0
                 result.Message = MyBase.Resources.GetStringValue("Html_Response_SRF")
                 auTools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             Else
                 result.Score = 100
                 result.Message = MyBase.Resources.HtmlWellDone
@@ -276,7 +276,7 @@ Friend Class AU3x8904
         End Try
 
         auTools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As AssignedUnit.ReadyState
@@ -285,13 +285,13 @@ Friend Class AU3x8904
             Dim lclsReadyState As AssignedUnit.ReadyState
 
             lclsReadyState = tcTools.CommonTasks(MyBase.Resources)
-            If lclsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If lclsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On RetryOrContinue, files in the working and source folders are closed
                 ' before the original state is returned. If closing fails, that close state is
                 ' returned instead.
-                If lclsReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.RetryOrContinue Then
-                    Dim lclsCloseReadyState As AssignedUnit.ReadyState = tcTools.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFilePath(Resources), MyBase.Resources)
-                    If lclsCloseReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+                If lclsReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                    Dim lclsCloseReadyState As AssignedUnit.ReadyState = tcTools.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFolder(Resources), MyBase.Resources)
+                    If lclsCloseReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         auTools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return lclsCloseReadyState
                     End If
@@ -308,7 +308,7 @@ Friend Class AU3x8904
             tcTools.CloseWorkingFile(MyBase.Resources)
 
             lclsReadyState = tcTools.CloseOtherFiles(MyBase.Resources)
-            If lclsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If lclsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 auTools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return lclsReadyState
             End If
@@ -316,14 +316,14 @@ Friend Class AU3x8904
             ' returns early and leaves them unrestored.
             tcTools.RestoreUserParameters(userParameters)
 
-            lclsReadyState = tcTools.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFilePath(Resources), MyBase.Resources)
-            If lclsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            lclsReadyState = tcTools.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFolder(Resources), MyBase.Resources)
+            If lclsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 auTools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return lclsReadyState
             End If
 
             lclsReadyState = tcTools.FinalTasks(Resources)
-            If lclsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If lclsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 auTools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return lclsReadyState
             End If

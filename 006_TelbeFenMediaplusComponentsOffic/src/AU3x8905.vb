@@ -50,7 +50,7 @@ Partial Friend Class AU3x8905
         Dim readystat As ReadyState
         Try
             readystat = My.Component.PreInit.IsValidApplication(Resources)
-            If readystat.ReadyState <> ReadyState.EnuReadyState.StateOk Then
+            If readystat.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return readystat
             End If
@@ -158,7 +158,7 @@ Partial Friend Class AU3x8905
             ' Each check returns its state as soon as it is not OK, so the later checks and
             ' the base PreTest do not run.
             readystat = My.Component.PreTest.CommonTasks(Resources, False)
-            If readystat.ReadyState <> ReadyState.EnuReadyState.StateOk Then
+            If readystat.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return readystat
             End If
@@ -166,19 +166,19 @@ Partial Friend Class AU3x8905
             My.Component.ApplicationManager.Activate()
 
             readystat = My.Component.PreTest.GetDocument(Resources, document, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If readystat.ReadyState <> ReadyState.EnuReadyState.StateOk Then
+            If readystat.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return readystat
             End If
 
             readystat = My.Component.PreTest.IsDocumentActive(Resources, document)
-            If readystat.ReadyState <> ReadyState.EnuReadyState.StateOk Then
+            If readystat.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return readystat
             End If
 
             readystat = My.Component.PreTest.ViewIncorrect(Resources)
-            If readystat.ReadyState <> ReadyState.EnuReadyState.StateOk Then
+            If readystat.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return readystat
             End If
@@ -186,7 +186,7 @@ Partial Friend Class AU3x8905
             ' The learner's document must still contain the e01 bookmark for PreTest to report
             ' OK.
             readystat = My.Component.PreTest.BookmarkExists(Resources, document, "e01")
-            If readystat.ReadyState <> ReadyState.EnuReadyState.StateOk Then
+            If readystat.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return readystat
             End If
@@ -231,7 +231,7 @@ Partial Friend Class AU3x8905
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_SRF")
-                Return New ReadyState(ReadyState.EnuReadyState.StateOk)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             'Html_Response D
@@ -241,7 +241,7 @@ Partial Friend Class AU3x8905
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_D")
                 TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_D")
-                Return New ReadyState(ReadyState.EnuReadyState.StateOk)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' Or evaluates all three lookups. A missing bookmark gives the same D response as
@@ -250,7 +250,7 @@ Partial Friend Class AU3x8905
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_D")
                 TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_D")
-                Return New ReadyState(ReadyState.EnuReadyState.StateOk)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             'Html_Response C
@@ -273,7 +273,7 @@ Partial Friend Class AU3x8905
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_C")
-                Return New ReadyState(ReadyState.EnuReadyState.StateOk)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             'Html_Response B
@@ -283,7 +283,7 @@ Partial Friend Class AU3x8905
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_B")
-                Return New ReadyState(ReadyState.EnuReadyState.StateOk)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             'Html_Response A
@@ -306,7 +306,7 @@ Partial Friend Class AU3x8905
             document = Nothing
         End Try
         TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Ok")
-        Return New ReadyState(ReadyState.EnuReadyState.StateOk)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As ReadyState
@@ -314,13 +314,13 @@ Partial Friend Class AU3x8905
         Dim readystat As ReadyState
         Try
             readystat = My.Component.TestComplete.CommonTasks(Resources, False)
-            If readystat.ReadyState <> ReadyState.EnuReadyState.StateOk Then
-                If readystat.ReadyState = ReadyState.EnuReadyState.StateAlreadyDone Then
+            If readystat.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                If readystat.ReadyState = ReadyState.EnuReadyState.Ko Then
                     ' Even when the common tasks report the step as already done, files left
                     ' open in the folders are still closed. A failure there is returned
                     ' instead of StateAlreadyDone.
                     Dim closeAllFilResult As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources), Resources)
-                    If (closeAllFilResult.ReadyState <> ReadyState.EnuReadyState.StateOk) Then
+                    If (closeAllFilResult.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return closeAllFilResult
                     End If
@@ -338,7 +338,7 @@ Partial Friend Class AU3x8905
             My.Component.TestComplete.CloseWorkingFile(Resources, 1)
 
             readystat = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If readystat.ReadyState <> ReadyState.EnuReadyState.StateOk Then
+            If readystat.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return readystat
             End If
@@ -347,14 +347,14 @@ Partial Friend Class AU3x8905
             My.Component.TestComplete.RestoreUserParameters(userParameters)
 
             readystat = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources), Resources)
-            If (readystat.ReadyState <> ReadyState.EnuReadyState.StateOk) Then
+            If (readystat.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return readystat
             End If
 
             'final tasks
             readystat = My.Component.TestComplete.FinalTasks(Resources)
-            If readystat.ReadyState <> ReadyState.EnuReadyState.StateOk Then
+            If readystat.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return readystat
             End If

@@ -58,7 +58,7 @@ Partial Friend Class AU3x8906
             result = My.Component.PreInit.IsValidApplication(Me.Resources)
             ' If the application is not ready, return before any folder is emptied or settings
             ' are saved, so userParameters is not assigned.
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' FinTrace is called on every exit path so that each DebutTrace has its
                 ' matching end trace.
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
@@ -69,7 +69,7 @@ Partial Friend Class AU3x8906
             Client.Plugin.Base.Component.FileSystem.EmptyTheFolder(Me.Paths(Me.Resources, False))
 
             'Fermeture des messages systeme
-            Dim Component_PreInit_AU101 As TelbeFen.Mediaplus.Components.Office.V2016.Word.My.Component.PreInit.AU101 = Nothing
+            Dim Component_PreInit_AU101 As TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.My.Component.PreInit.AU101 = Nothing
             My.Component.PreInit.CommonTasks(Me.Resources.ApplicationProcessName, Me.Resources, Component_PreInit_AU101)
 
             Me.userParameters = My.Component.PreInit.SaveUserParameters(Me.Resources)
@@ -173,12 +173,12 @@ Partial Friend Class AU3x8906
             ' Any state other than Ready ends the test here with the CommonTasks result. On
             ' NoReady the files in the working and resource folders are closed first, and only
             ' a failure of that close replaces the result.
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
-                If result.ReadyState = ReadyState.EnuReadyState.NoReady Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                If result.ReadyState = ReadyState.EnuReadyState.Ko Then
                     ' fermer tous les fichiers ouverts contenus dans le dossier param SourceFilePath ou Scriptmanager
                     Dim closeResult As ReadyState
                     closeResult = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths(Me.Resources, False), Me.Resources)
-                    If closeResult.ReadyState <> ReadyState.EnuReadyState.Ready Then
+                    If closeResult.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return closeResult
                     End If
@@ -198,7 +198,7 @@ Partial Friend Class AU3x8906
 
             result = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
             ' Returning here leaves the user's settings unrestored and Word still running.
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return result
             End If
@@ -211,14 +211,14 @@ Partial Friend Class AU3x8906
 
             ' fermer tous les fichiers ouverts contenus dans le dossier param SourceFilePath ou Scriptmanager
             result = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths(Me.Resources, False), Me.Resources)
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return result
             End If
             'Taches finales
 
             result = My.Component.TestComplete.FinalTasks(Me.Resources)
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return result
             End If
@@ -351,5 +351,29 @@ Partial Friend Class AU3x8906
         AU3x8906_IsFormattingValid_Error = 74522255
         AU3x8906_CloseFile_Error = 74522256
     End Enum
+
+    ''' <summary>
+    ''' Ferme sans l'enregistrer le document ouvert à l'initialisation, s'il est encore ouvert.
+    ''' </summary>
+    Private Sub CloseFile()
+        TraceHelp.DebutTrace(Me.GetType.ToString, "CloseFile")
+        Try
+            For Each openDocument As Microsoft.Office.Interop.Word.Document In My.Component.ApplicationManager.Application.Documents
+                If openDocument Is Me.document Then
+                    openDocument.Close(False)
+                End If
+            Next
+        Catch ex As WindowsApplicationException
+            TraceHelp.FinTrace(Me.GetType.ToString, "CloseFile")
+            Throw
+        Catch ex As Exception
+            Dim err As New WindowsApplicationException("Une erreur est survenue durant la fermeture du document de la classe : " & Me.GetType.ToString, ex)
+            err.ErrorNumber = enuExceptionNumber.AU3x8906_CloseFile_Error
+            Trace.TraceError("Error : " & err.ToString)
+            TraceHelp.FinTrace(Me.GetType.ToString, "CloseFile")
+            Throw err
+        End Try
+        TraceHelp.FinTrace(Me.GetType.ToString, "CloseFile")
+    End Sub
 
 End Class

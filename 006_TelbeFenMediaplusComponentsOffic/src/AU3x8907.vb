@@ -56,7 +56,7 @@ Friend Class AU3x8907
             readyStateValue = My.Component.PreInit.IsValidApplication(resources)
             ' An invalid application returns before the working folder is emptied, so nothing
             ' on disk is touched.
-            If (readyStateValue.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.valid) Then
+            If (readyStateValue.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return readyStateValue
             End If
@@ -173,33 +173,33 @@ Friend Class AU3x8907
             ' Each check returns its own non-valid state at once, and the checks after it are
             ' skipped. The order below is the order in which the learner is told what is
             ' wrong.
-            If (oReady.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.valid) Then
+            If (oReady.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return oReady
             End If
 
             My.Component.ApplicationManager.Activate()
             oReady = My.Component.PreTest.GetDocument(resources, Me.document, Me.Paths.WorkingFile(resources, Me.resources.GetStringValue("File_DestinationName_1")), Paths)
-            If (oReady.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.valid) Then
+            If (oReady.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return oReady
             End If
 
             oReady = My.Component.PreTest.IsDocumentActive(resources, Me.document)
-            If (oReady.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.valid) Then
+            If (oReady.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return oReady
             End If
 
             oReady = My.Component.PreTest.ViewIncorrect(resources)
-            If (oReady.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.valid) Then
+            If (oReady.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return oReady
             End If
 
             ' The document must contain the bookmark e01 before Test runs.
             oReady = My.Component.PreTest.BookmarkExists(resources, document, New String() {"e01"})
-            If (oReady.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.valid) Then
+            If (oReady.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return oReady
             End If
@@ -240,7 +240,7 @@ Friend Class AU3x8907
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_SRF")
                 ' A wrong answer still returns valid. The outcome is carried by result.Score
                 ' and result.Message, not by the ready state.
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.valid)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             oselect = My.Component.ApplicationManager.Application.Selection
@@ -255,7 +255,7 @@ Friend Class AU3x8907
                 result.Score = 0
                 result.Message = Me.resources.GetStringValue("Html_Response_SRF")
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_SRF")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.valid)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             Else
                 document.Range(oselect.Range.Start, oselect.Range.End).Select()
                 ' The score is only ever 0 or 100. Both failing checks give the same
@@ -285,7 +285,7 @@ Friend Class AU3x8907
             oselect = Nothing
         End Try
         Tools.TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Ok")
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.valid)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 #End Region
 
@@ -296,13 +296,13 @@ Friend Class AU3x8907
             Dim readyStateValue As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
 
             readyStateValue = My.Component.TestComplete.CommonTasks(resources)
-            If (readyStateValue.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.valid) Then
+            If (readyStateValue.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 ' Only the none state closes the files in the working and source folders
                 ' before returning. Any other non-valid state returns at once with nothing
                 ' closed.
-                If (readyStateValue.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.none) Then
-                    readyStateValue = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(resources), Me.Paths.SourceFilePath, resources)
-                    If readyStateValue.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.valid Then
+                If (readyStateValue.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None) Then
+                    readyStateValue = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(resources), Me.Paths(resources, False), resources)
+                    If readyStateValue.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                         Return readyStateValue
                     End If
@@ -317,7 +317,7 @@ Friend Class AU3x8907
             My.Component.TestComplete.RestoreParamDocument(userParameters)
             My.Component.TestComplete.CloseWorkingFile(resources)
             readyStateValue = My.Component.TestComplete.CloseOtherFiles(resources)
-            If readyStateValue.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.valid Then
+            If readyStateValue.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return readyStateValue
             End If
@@ -326,14 +326,14 @@ Friend Class AU3x8907
             ' closed.
             My.Component.TestComplete.RestoreUserParameters(userParameters)
 
-            readyStateValue = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(resources), Me.Paths.SourceFilePath, resources)
-            If (readyStateValue.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.valid) Then
+            readyStateValue = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(resources), Me.Paths(resources, False), resources)
+            If (readyStateValue.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return readyStateValue
             End If
 
             readyStateValue = My.Component.TestComplete.FinalTasks(resources)
-            If (readyStateValue.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.valid) Then
+            If (readyStateValue.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return readyStateValue
             End If

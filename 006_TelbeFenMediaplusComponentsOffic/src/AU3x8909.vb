@@ -57,7 +57,7 @@ Friend Class AU3x8909
             returnValue = Pre.IsValidApplication(Me.Resources)
             ' Returning here skips emptying the folder and saving user parameters, so
             ' userParameters stays Nothing and MyBase.PreInit is not called.
-            If Not returnValue.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not returnValue.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tth.FinTrace(Me.GetType.ToString, "PreInit")
                 Return returnValue
             End If
@@ -172,7 +172,7 @@ Friend Class AU3x8909
             returnValue = Prt.CommonTasks(Me.Resources, False)
             ' Each check returns the first non-Ready state and skips the remaining ones, so
             ' their order decides which problem is reported to the trainee.
-            If Not returnValue.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not returnValue.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tth.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnValue
             End If
@@ -182,28 +182,28 @@ Friend Class AU3x8909
 
             'Récupération du document stagiaire
             returnValue = Prt.GetDocument(Me.Resources, Me.document, Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Me.Paths)
-            If Not returnValue.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not returnValue.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tth.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnValue
             End If
 
             'Vérification du document actif
             returnValue = Prt.IsDocumentActive(Me.Resources, Me.document)
-            If Not returnValue.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not returnValue.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tth.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnValue
             End If
 
             'Vérification de l'affichage
             returnValue = Prt.ViewIncorrect(Me.Resources)
-            If Not returnValue.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not returnValue.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tth.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnValue
             End If
 
             'Vérification de la présence des zones de saisie
             returnValue = Prt.BookmarkExists(Me.Resources, Me.document, New String() {"e01"})
-            If Not returnValue.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not returnValue.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tth.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnValue
             End If
@@ -238,12 +238,12 @@ Friend Class AU3x8909
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_SRF")
                 Tth.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             ElseIf document.Signatures.Count <> 0 Then
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_A")
                 Tth.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             Else
                 result.Score = 100
                 result.Message = Me.Resources.HtmlWellDone
@@ -265,7 +265,7 @@ Friend Class AU3x8909
 
         Tth.FinTrace(Me.GetType.ToString, "Test", "Ok")
 
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As Client.Plugin.Base.AssignedUnit.ReadyState
@@ -274,14 +274,14 @@ Friend Class AU3x8909
             'Mises en tâches communes du testcomplete
             Dim returnValue As Client.Plugin.Base.AssignedUnit.ReadyState
             returnValue = Com.CommonTasks(Me.Resources, False)
-            If Not returnValue.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not returnValue.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only a Blocking state triggers closing the files in the working and source
                 ' folders. The original state is still returned unless that close itself
                 ' fails.
-                If returnValue.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Blocking Then
+                If returnValue.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     'Fermeture des documents ouverts dans les répertoires Jalralor
                     Dim viewReady As Client.Plugin.Base.AssignedUnit.ReadyState = Com.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.SourceFolder(Me.Resources, False), Me.Resources)
-                    If Not viewReady.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                    If Not viewReady.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tth.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return viewReady
                     End If
@@ -298,7 +298,7 @@ Friend Class AU3x8909
 
             'Fermer les autres fichiers
             returnValue = Com.CloseOtherFiles(Me.Resources)
-            If Not returnValue.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not returnValue.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tth.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return returnValue
             End If
@@ -308,14 +308,14 @@ Friend Class AU3x8909
 
             'Fermeture des documents ouverts dans les répertoires Jalralor
             returnValue = Com.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.SourceFolder(Me.Resources, False), Me.Resources)
-            If Not returnValue.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not returnValue.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tth.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return returnValue
             End If
 
             'Exécuter les instructions de fin de test complémentaires
             returnValue = Com.FinalTasks(Me.Resources)
-            If Not returnValue.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not returnValue.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tth.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return returnValue
             End If

@@ -2,7 +2,7 @@ Imports TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.Tools
 Imports Plugin = TelbeFen.Mediaplus.Client.Plugin
 Imports EeticPluginBase = TelbeFen.Mediaplus.Client.Plugin.Base
 Imports EeticPluginInterfaces = TelbeFen.Mediaplus.Client.Plugin.Interfaces
-Imports TelbeFen.Mediaplus.Components.Office.V2016.Word.My.Component
+Imports TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.My.Component
 
 Imports TelbeFen.Common.Exceptions
 

@@ -79,7 +79,7 @@ Friend Class AU3x8912
 			Dim intResult As AssignedUnit.ReadyState = My.Component.PreInit.IsValidApplication(Resources)
 			' A non-Ready state is returned as is, and the folder, settings and base PreInit
 			' are left untouched.
-			If intResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If intResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
 				Return intResult
 			End If
@@ -198,7 +198,7 @@ Friend Class AU3x8912
 			Dim intResult As AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks(Resources, False)
 			' When the state is not Ready, it is returned before the editor is brought to the
 			' front.
-			If intResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If intResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
 				Return intResult
 			End If
@@ -222,12 +222,12 @@ Friend Class AU3x8912
 
 		Try
 			Dim intResult As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Resources, False)
-			If intResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If intResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				' In the LoadDocument case, the exercise files are closed first. A non-Ready
 				' result from that close is returned in place of LoadDocument.
-				If intResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.LoadDocument Then
+				If intResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
 					Dim IntResultConversion As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
-					If IntResultConversion.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+					If IntResultConversion.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 						TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
 						Return IntResultConversion
 					End If
@@ -249,7 +249,7 @@ Friend Class AU3x8912
 			intResult = My.Component.TestComplete.CloseOtherFiles(Resources)
 			' Any non-Ready result ends teardown at once, so the later restore and close steps
 			' are skipped.
-			If intResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If intResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
 				Return intResult
 			End If
@@ -257,13 +257,13 @@ Friend Class AU3x8912
 			My.Component.TestComplete.RestoreUserParameters(userParameters)
 
 			intResult = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
-			If intResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If intResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
 				Return intResult
 			End If
 
 			intResult = My.Component.TestComplete.FinalTasks(Resources)
-			If intResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If intResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
 				Return intResult
 			End If

@@ -50,7 +50,7 @@ Partial Friend Class AU3x8913
 
         Dim MethodName As String = "PreInit"
 
-        DebutTrace(Me.GetType.ToString, MethodName)
+        TraceHelp.DebutTrace(Me.GetType.ToString, MethodName)
 
         Try
 
@@ -59,9 +59,9 @@ Partial Friend Class AU3x8913
 
             ' The not-ready state from IsValidApplication is returned as is; the base result
             ' is used only on the success path.
-            If PreInit.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyYes Then
+            If PreInit.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
-                FinTrace(Me.GetType.ToString, MethodName)
+                TraceHelp.FinTrace(Me.GetType.ToString, MethodName)
 
                 Exit Function
 
@@ -80,7 +80,7 @@ Partial Friend Class AU3x8913
             ' Exceptions already wrapped are rethrown unchanged, keeping their own error
             ' number and stack trace. Any other exception is wrapped with this method's
             ' number.
-            FinTrace(Me.GetType.ToString, MethodName)
+            TraceHelp.FinTrace(Me.GetType.ToString, MethodName)
 
             Throw
 
@@ -92,13 +92,13 @@ Partial Friend Class AU3x8913
 
             Trace.TraceError("Error : " & oException.ToString)
 
-            FinTrace(Me.GetType.ToString, MethodName)
+            TraceHelp.FinTrace(Me.GetType.ToString, MethodName)
 
             Throw oException
 
         End Try
 
-        FinTrace(Me.GetType.ToString, MethodName)
+        TraceHelp.FinTrace(Me.GetType.ToString, MethodName)
 
         Return MyBase.PreInit
 
@@ -111,7 +111,7 @@ Partial Friend Class AU3x8913
 
         Dim MethodName As String = "Init"
 
-        DebutTrace(Me.GetType.ToString, MethodName)
+        TraceHelp.DebutTrace(Me.GetType.ToString, MethodName)
 
         ' Declared outside the Try so the Finally block can clear it.
         Dim oFileInfo As FileInfos
@@ -149,7 +149,7 @@ Partial Friend Class AU3x8913
 
         Catch ex2 As TelbeFen.Common.Exceptions.WindowsApplicationException
 
-            FinTrace(Me.GetType.ToString, MethodName)
+            TraceHelp.FinTrace(Me.GetType.ToString, MethodName)
 
             Throw
 
@@ -161,7 +161,7 @@ Partial Friend Class AU3x8913
 
             Trace.TraceError("Error : " & oException.ToString)
 
-            FinTrace(Me.GetType.ToString, MethodName)
+            TraceHelp.FinTrace(Me.GetType.ToString, MethodName)
 
             Throw oException
 
@@ -170,7 +170,7 @@ Partial Friend Class AU3x8913
             oFileInfo = Nothing
         End Try
 
-        FinTrace(Me.GetType.ToString, MethodName)
+        TraceHelp.FinTrace(Me.GetType.ToString, MethodName)
 
         Return MyBase.Init
 
@@ -180,14 +180,14 @@ Partial Friend Class AU3x8913
 
         Dim MethodName As String = "InitComplete"
 
-        DebutTrace(Me.GetType.ToString, MethodName)
+        TraceHelp.DebutTrace(Me.GetType.ToString, MethodName)
 
         Try
 
 
         Catch ex2 As TelbeFen.Common.Exceptions.WindowsApplicationException
 
-            FinTrace(Me.GetType.ToString, MethodName)
+            TraceHelp.FinTrace(Me.GetType.ToString, MethodName)
 
             Throw
 
@@ -199,13 +199,13 @@ Partial Friend Class AU3x8913
 
             Trace.TraceError("Error : " & oException.ToString)
 
-            FinTrace(Me.GetType.ToString, MethodName)
+            TraceHelp.FinTrace(Me.GetType.ToString, MethodName)
 
             Throw oException
 
         End Try
 
-        FinTrace(Me.GetType.ToString, MethodName)
+        TraceHelp.FinTrace(Me.GetType.ToString, MethodName)
 
         Return MyBase.InitComplete
 
@@ -220,7 +220,7 @@ Partial Friend Class AU3x8913
 
         Dim MethodName As String = "PreTest"
 
-        DebutTrace(Me.GetType.ToString, MethodName)
+        TraceHelp.DebutTrace(Me.GetType.ToString, MethodName)
 
         Try
 
@@ -229,8 +229,8 @@ Partial Friend Class AU3x8913
 
             ' Each pre-test step returns its own not-ready state unchanged, so the caller sees
             ' which step stopped the run.
-            If PreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyYes Then
-                FinTrace(Me.GetType.ToString, MethodName)
+            If PreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, MethodName)
                 Exit Function
             End If
 
@@ -242,37 +242,37 @@ Partial Friend Class AU3x8913
             'Ouverture du document
             PreTest = My.Component.PreTest.GetDocument(Resources, document, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
 
-            If PreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyYes Then
-                FinTrace(Me.GetType.ToString, MethodName)
+            If PreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, MethodName)
                 Exit Function
             End If
 
 
             PreTest = My.Component.PreTest.IsDocumentActive(Resources, document)
 
-            If PreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyYes Then
-                FinTrace(Me.GetType.ToString, MethodName)
+            If PreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, MethodName)
                 Exit Function
             End If
 
             'Vérifie que la vue est correcte
             PreTest = My.Component.PreTest.ViewIncorrect(Resources)
-            If PreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyYes Then
-                FinTrace(Me.GetType.ToString, MethodName)
+            If PreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, MethodName)
                 Exit Function
             End If
 
             '************* Signets ******************
             PreTest = My.Component.PreTest.BookmarkExists(Resources, document, {"e01", "s01", "s02", "s03"})
-            If PreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyYes Then
-                FinTrace(Me.GetType.ToString, MethodName)
+            If PreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, MethodName)
                 Exit Function
             End If
 
 
         Catch ex2 As TelbeFen.Common.Exceptions.WindowsApplicationException
 
-            FinTrace(Me.GetType.ToString, MethodName)
+            TraceHelp.FinTrace(Me.GetType.ToString, MethodName)
 
             Throw
 
@@ -284,13 +284,13 @@ Partial Friend Class AU3x8913
 
             Trace.TraceError("Error : " & oException.ToString)
 
-            FinTrace(Me.GetType.ToString, MethodName)
+            TraceHelp.FinTrace(Me.GetType.ToString, MethodName)
 
             Throw oException
 
         End Try
 
-        FinTrace(Me.GetType.ToString, MethodName)
+        TraceHelp.FinTrace(Me.GetType.ToString, MethodName)
 
         Return MyBase.PreTest
 
@@ -305,7 +305,7 @@ Partial Friend Class AU3x8913
 
         Dim MethodName As String = "Test"
 
-        DebutTrace(Me.GetType.ToString, MethodName)
+        TraceHelp.DebutTrace(Me.GetType.ToString, MethodName)
 
         ' A new Result is created before anything else, so no score or message from an earlier
         ' run can remain.
@@ -323,18 +323,18 @@ Partial Friend Class AU3x8913
             ' message stay as the check left them. The checks stop at the first failure, so
             ' only one message is reported.
             If Not isSignetS1Ok(document, result) Then
-                FinTrace(Me.GetType.ToString, MethodName)
-                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyYes)
+                TraceHelp.FinTrace(Me.GetType.ToString, MethodName)
+                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             If Not isSignetS2Ok(document, result) Then
-                FinTrace(Me.GetType.ToString, MethodName)
-                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyYes)
+                TraceHelp.FinTrace(Me.GetType.ToString, MethodName)
+                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             If Not isSignetS3Ok(document, result) Then
-                FinTrace(Me.GetType.ToString, MethodName)
-                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyYes)
+                TraceHelp.FinTrace(Me.GetType.ToString, MethodName)
+                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Reached only when all three bookmark checks pass.
@@ -343,7 +343,7 @@ Partial Friend Class AU3x8913
 
         Catch ex2 As TelbeFen.Common.Exceptions.WindowsApplicationException
 
-            FinTrace(Me.GetType.ToString, MethodName)
+            TraceHelp.FinTrace(Me.GetType.ToString, MethodName)
 
             Throw
 
@@ -356,7 +356,7 @@ Partial Friend Class AU3x8913
 
             Trace.TraceError("Error : " & oException.ToString)
 
-            FinTrace(Me.GetType.ToString, MethodName)
+            TraceHelp.FinTrace(Me.GetType.ToString, MethodName)
 
             Throw oException
 
@@ -367,9 +367,9 @@ Partial Friend Class AU3x8913
 
         ' The "Ok" trace is written only on the full-success path; early returns trace without
         ' it.
-        FinTrace(Me.GetType.ToString, MethodName, "Ok")
+        TraceHelp.FinTrace(Me.GetType.ToString, MethodName, "Ok")
 
-        Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyYes)
+        Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -381,30 +381,30 @@ Partial Friend Class AU3x8913
 
         Dim MethodName As String = "TestComplete"
 
-        DebutTrace(Me.GetType.ToString, MethodName)
+        TraceHelp.DebutTrace(Me.GetType.ToString, MethodName)
 
         Try
 
             TestComplete = My.Component.TestComplete.CommonTasks(Resources, False)
 
-            If TestComplete.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyYes Then
+            If TestComplete.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' On ReadyNo, the files in the working folders are still closed. If closing
                 ' fails, its state replaces ReadyNo; otherwise the original not-ready state is
                 ' returned.
-                If TestComplete.ReadyState = AssignedUnit.ReadyState.EnuReadyState.ReadyNo Then
+                If TestComplete.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
 
                     Dim closeState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
 
-                    If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyYes Then
-                        FinTrace(Me.GetType.ToString, MethodName)
+                    If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        TraceHelp.FinTrace(Me.GetType.ToString, MethodName)
                         TestComplete = closeState
                         Exit Function
                     End If
 
                 End If
 
-                FinTrace(Me.GetType.ToString, MethodName)
+                TraceHelp.FinTrace(Me.GetType.ToString, MethodName)
                 Exit Function
 
             End If
@@ -415,8 +415,8 @@ Partial Friend Class AU3x8913
             My.Component.TestComplete.CloseWorkingFile(Resources, 1)
 
             TestComplete = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If TestComplete.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyYes Then
-                FinTrace(Me.GetType.ToString, MethodName)
+            If TestComplete.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, MethodName)
                 Exit Function
             End If
 
@@ -427,20 +427,20 @@ Partial Friend Class AU3x8913
             ' Same two folders as in the ReadyNo branch above; the second is the folder
             ' emptied in PreInit.
             TestComplete = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
-            If TestComplete.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyYes Then
-                FinTrace(Me.GetType.ToString, MethodName)
+            If TestComplete.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, MethodName)
                 Exit Function
             End If
 
             TestComplete = My.Component.TestComplete.FinalTasks(Resources)
-            If TestComplete.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyYes Then
-                FinTrace(Me.GetType.ToString, MethodName)
+            If TestComplete.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, MethodName)
                 Exit Function
             End If
 
         Catch ex2 As TelbeFen.Common.Exceptions.WindowsApplicationException
 
-            FinTrace(Me.GetType.ToString, MethodName)
+            TraceHelp.FinTrace(Me.GetType.ToString, MethodName)
 
             Throw
 
@@ -452,13 +452,13 @@ Partial Friend Class AU3x8913
 
             Trace.TraceError("Error : " & oException.ToString)
 
-            FinTrace(Me.GetType.ToString, MethodName)
+            TraceHelp.FinTrace(Me.GetType.ToString, MethodName)
 
             Throw oException
 
         End Try
 
-        FinTrace(Me.GetType.ToString, MethodName)
+        TraceHelp.FinTrace(Me.GetType.ToString, MethodName)
 
         Return MyBase.TestComplete
 
@@ -494,7 +494,7 @@ Partial Friend Class AU3x8913
 
         Dim MethodName As String = "hasControlActiveX"
 
-        DebutTrace(Me.GetType.ToString, MethodName)
+        TraceHelp.DebutTrace(Me.GetType.ToString, MethodName)
 
         Try
 
@@ -505,19 +505,19 @@ Partial Friend Class AU3x8913
                 ' wdFieldOCX is the field type Word gives an ActiveX control held in an inline
                 ' shape.
                 If rangeBookmark.InlineShapes(1).Field.Type = Microsoft.Office.Interop.Word.WdFieldType.wdFieldOCX Then
-                    FinTrace(Me.GetType.ToString, MethodName, "True")
+                    TraceHelp.FinTrace(Me.GetType.ToString, MethodName, "True")
                     Return True
                 End If
 
             End If
 
-            FinTrace(Me.GetType.ToString, MethodName, "False")
+            TraceHelp.FinTrace(Me.GetType.ToString, MethodName, "False")
 
             Return False
 
         Catch ex2 As TelbeFen.Common.Exceptions.WindowsApplicationException
 
-            FinTrace(Me.GetType.ToString, MethodName)
+            TraceHelp.FinTrace(Me.GetType.ToString, MethodName)
 
             Throw
 
@@ -529,7 +529,7 @@ Partial Friend Class AU3x8913
 
             Trace.TraceError("Error : " & oException.ToString)
 
-            FinTrace(Me.GetType.ToString, MethodName)
+            TraceHelp.FinTrace(Me.GetType.ToString, MethodName)
 
             Throw ex
 
@@ -551,7 +551,7 @@ Partial Friend Class AU3x8913
 
         Dim MethodName As String = "ControlInRangeOk"
 
-        DebutTrace(Me.GetType.ToString, MethodName)
+        TraceHelp.DebutTrace(Me.GetType.ToString, MethodName)
 
         Try
             'Vérification de l'absence du ContentControl ActiveX
@@ -560,7 +560,7 @@ Partial Friend Class AU3x8913
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_H")
 
-                FinTrace(Me.GetType.ToString, MethodName, "Html_Response_H")
+                TraceHelp.FinTrace(Me.GetType.ToString, MethodName, "Html_Response_H")
 
                 Return False
 
@@ -578,7 +578,7 @@ Partial Friend Class AU3x8913
             If NbControls = 0 Then
                 result.Score = 0
                 result.Message = messageNoControl
-                FinTrace(Me.GetType.ToString, MethodName, result.Message)
+                TraceHelp.FinTrace(Me.GetType.ToString, MethodName, result.Message)
                 Return False
             End If
 
@@ -592,17 +592,17 @@ Partial Friend Class AU3x8913
             If (NbControls > 1) Then
                 result.Score = 0
                 result.Message = messageTooManyControl
-                FinTrace(Me.GetType.ToString, MethodName, result.Message)
+                TraceHelp.FinTrace(Me.GetType.ToString, MethodName, result.Message)
                 Return False
             End If
 
-            FinTrace(Me.GetType.ToString, MethodName, "True")
+            TraceHelp.FinTrace(Me.GetType.ToString, MethodName, "True")
 
             Return True
 
         Catch ex2 As TelbeFen.Common.Exceptions.WindowsApplicationException
 
-            FinTrace(Me.GetType.ToString, MethodName)
+            TraceHelp.FinTrace(Me.GetType.ToString, MethodName)
 
             Throw
 
@@ -614,7 +614,7 @@ Partial Friend Class AU3x8913
 
             Trace.TraceError("Error : " & oException.ToString)
 
-            FinTrace(Me.GetType.ToString, MethodName)
+            TraceHelp.FinTrace(Me.GetType.ToString, MethodName)
 
             Throw ex
 

@@ -74,7 +74,7 @@ Friend Class AU3x899001
                             {Me.Resources.GetStringValue("Var_MES_Reference"), Me.Resources.GetStringValue("HtmlContainer_FileName_MES")}), Me.Resources)
             ' When the source files are missing, the unfinished state is returned as is. The
             ' HTML container is not opened and the base PreInit is not called.
-            If Not udeReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Complete Then
+            If Not udeReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return udeReadyState
             End If
@@ -231,7 +231,7 @@ Friend Class AU3x899001
         End Try
         Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Ok")
         ' Complete is returned directly, and the base Test is never called.
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Complete)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As Client.Plugin.Base.AssignedUnit.ReadyState
@@ -253,7 +253,7 @@ Catch exp As Exception
 	ofmContent.Buttons = MessageBoxButtons.OK
 	ofmContent.Icon = MessageBoxIcon.Warning
 	Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete", "ShowDialogAndWaitForManualAction")
-	Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.ManualActionRequired, ofmContent)
+	Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.ShowDialogAndWaitForManualAction, ofmContent)
 
 End Try
 

@@ -143,8 +143,8 @@ Friend Class AU3x899002
 
     Public Overrides Function Init() As AssignedUnit.ReadyState
 
-        Dim poCopySourceToDestination As Component.FolderInfos
-        Dim loList As Component.FileInfos
+        Dim poCopySourceToDestination As Client.Plugin.Base.Component.FolderInfos
+        Dim loList As Client.Plugin.Base.Component.FileInfos
         Dim poToolbox As New Word.AssignedUnits.Tools.Common
 
         TraceHelp.DebutTrace(MyBase.GetType().ToString, "Init")
@@ -152,7 +152,7 @@ Friend Class AU3x899002
         Try
 
             '- Initialisation des variables de travail
-            poCopySourceToDestination = New Component.FolderInfos
+            poCopySourceToDestination = New Client.Plugin.Base.Component.FolderInfos
 
             '- Définition du répertoire source à copier dans le répertoire de travail
             poCopySourceToDestination.SourceFolder = Path.Combine(Me.Paths.SourceFilePath, "Anims")
@@ -162,15 +162,15 @@ Friend Class AU3x899002
                                                                        Me.Resources.GetStringValue("Var_MES_Reference"))
 
             '- Déinition du fichier source à copier
-            loList = New Component.FileInfos(Me.Resources.GetStringValue("File_SourceName_1"), _
+            loList = New Client.Plugin.Base.Component.FileInfos(Me.Resources.GetStringValue("File_SourceName_1"), _
                                              Me.Resources.GetStringValue("File_DestinationName_1"))
             poCopySourceToDestination.FileInfosList.Add(loList)
 
             '- Recopie du fichier dans le répertoire de travail
-            Component.FileSystem.FileCopy(poCopySourceToDestination)
+            Client.Plugin.Base.Component.FileSystem.FileCopy(poCopySourceToDestination)
 
             '- Dezippage du fichier dans le répertoire de travail
-            Component.FileSystem.ExtractFile(Path.Combine(poCopySourceToDestination.SourceFolder, Me.Resources.GetStringValue("File_SourceName_1")), _
+            Client.Plugin.Base.Component.FileSystem.ExtractFile(Path.Combine(poCopySourceToDestination.SourceFolder, Me.Resources.GetStringValue("File_SourceName_1")), _
                                              poCopySourceToDestination.DestinationFolder, True)
 
             ' PreInit checked this file using GetStringValue, while this uses
@@ -281,7 +281,7 @@ Friend Class AU3x899002
     '###
     '#######################################################################
 
-    Public Overrides Function Test(ByRef result As Interfaces.AssignedUnit.Result) As AssignedUnit.ReadyState
+    Public Overrides Function Test(ByRef result As Client.Plugin.Interfaces.AssignedUnit.Result) As AssignedUnit.ReadyState
 
         TraceHelp.DebutTrace(MyBase.GetType().ToString, "Test")
 
@@ -289,7 +289,7 @@ Friend Class AU3x899002
 
             ' Because result is ByRef, the caller already holds this new instance if a later
             ' step throws, with Score or Message possibly unset.
-            result = New Interfaces.AssignedUnit.Result
+            result = New Client.Plugin.Interfaces.AssignedUnit.Result
 
             ' Score is all or nothing: 100 when the animation's "Bravo" variable converts to
             ' True, otherwise 0. A value CBool cannot convert raises an exception that is
@@ -351,7 +351,7 @@ Friend Class AU3x899002
 
     Public Overrides Function TestComplete() As AssignedUnit.ReadyState
 
-        Dim poMessage As New Forms.MessageBoxContent
+        Dim poMessage As New Client.Plugin.Base.V1.Forms.MessageBoxContent
 
         TraceHelp.DebutTrace(MyBase.GetType().ToString, "TestComplete")
 
@@ -365,7 +365,7 @@ Friend Class AU3x899002
             ' ShowDialogAndWaitForManualAction state carrying a warning box, so
             ' CloseHtmlContainer and MyBase.TestComplete are skipped on that path.
             Try
-                Component.FileSystem.EmptyTheFolder(Me.Paths.WorkingFolder(Me.Resources))
+                Client.Plugin.Base.Component.FileSystem.EmptyTheFolder(Me.Paths.WorkingFolder(Me.Resources))
             Catch ex As Exception
                 poMessage.Message = Me.Resources.GetStringValue("General_Message_AP")
                 poMessage.Title = Me.Resources.GetStringValue("MessageBox_Title_Warning")

@@ -272,8 +272,8 @@ Friend Class AU3x899005
 				'affichage d'un message d'erreur en cas de problème de suppression de fichiers
 				tioMsgBoxContent.Message = Resources.GetStringValue("General_Message_AP")
 				tioMsgBoxContent.Title = Resources.GetStringValue("MessageBox_Title_Warning")
-				tioMsgBoxContent.Buttons = Windows.Forms.MessageBoxButtons.OK
-				tioMsgBoxContent.Icon = Windows.Forms.MessageBoxIcon.Exclamation
+				tioMsgBoxContent.Buttons = System.Windows.Forms.MessageBoxButtons.OK
+				tioMsgBoxContent.Icon = System.Windows.Forms.MessageBoxIcon.Exclamation
 
 				FinTrace(Me.GetType.ToString, "TestComplete", "ShowDialogAndWaitForManualAction")
 				' The failure is reported only as a warning with an OK button, and the phase

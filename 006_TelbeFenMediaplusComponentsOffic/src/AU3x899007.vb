@@ -269,7 +269,7 @@ Friend Class AU3x899007
         oMessageBoxContent.Buttons = MessageBoxButtons.OK
         oMessageBoxContent.Icon = MessageBoxIcon.Warning
         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete", "ShowDialogAndWaitForManualAction")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.WaitingForManualAction, oMessageBoxContent)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction, oMessageBoxContent)
       End Try
 
       ' The HTML container is closed only after both cleanup steps have succeeded.

@@ -90,7 +90,7 @@ Friend Class AU3x899008
                                                                                   Me.Resources.GetStringValue("HtmlContainer_FileName_MES")), Me.Resources)
             ' Any state other than Completing is handed back unchanged, so the viewer is not
             ' opened and MyBase.PreInit is not called.
-            If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Completing Then
+            If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return oReadyState
             End If
@@ -235,7 +235,7 @@ Friend Class AU3x899008
 
         TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
         ' The state is always Completing here, and MyBase.Test is never called.
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Completing)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As AssignedUnit.ReadyState

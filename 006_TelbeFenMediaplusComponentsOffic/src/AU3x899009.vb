@@ -73,7 +73,7 @@ Friend Class AU3x899009
 
             ' When the exercise page is missing, the non-ready state goes back to the caller
             ' unchanged. The HTML container is not reset and the base PreInit is not run.
-            If lioReadyState.ReadyState <> ReadyState.EnuReadyState.ReadyOk Then
+            If lioReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(MyClass.GetType.ToString, "PreInit")
                 Return lioReadyState
             End If
@@ -253,7 +253,7 @@ Friend Class AU3x899009
     TraceHelp.FinTrace(MyClass.GetType.ToString, "Test", "Ok")
     ' Returns ReadyOk directly rather than the base Test result, so any base handling of this
     ' phase is not reached.
-    Return New ReadyState(ReadyState.EnuReadyState.ReadyOk)
+    Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
   End Function
 

@@ -73,7 +73,7 @@ Friend Class AU3x899011
             locFileInfos = My.Component.PreInit.IsHtmlFileExist(locCommon.CombineUrl(Me.Paths.BaseAnimatedAusUri, Me.Resources.GetStringValue("Var_MES_Reference"), Me.Resources.GetStringValue("HtmlContainer_FileName_MES")), Me.Resources)
             ' A not-OK file check is handed back as is. InitHtmlContainer and MyBase.PreInit
             ' are not reached.
-            If Not locFileInfos.ReadyState = ReadyState.EnuReadyState.OK Then
+            If Not locFileInfos.ReadyState = ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return locFileInfos
             End If
@@ -251,7 +251,7 @@ Friend Class AU3x899011
         ' The "Ok" marker is traced only when scoring and message building both completed.
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
 
-        Return New ReadyState(ReadyState.EnuReadyState.OK)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -283,7 +283,7 @@ Friend Class AU3x899011
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete", "ShowDialogAndWaitForManualAction")
                 ' The box contents travel with the state, so the caller can show the dialog
                 ' and wait for the learner.
-                Return New ReadyState(ReadyState.EnuReadyState.ManualActionRequested, locMB)
+                Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction, locMB)
 
             End Try
 

@@ -94,7 +94,7 @@ Friend Class AU3x899015
             Dim oReady As ReadyState = My.Component.PreInit.IsHtmlFileExist(oCom.CombineUrl(Paths.BaseAnimatedAusUri, {Me.Resources.GetStringValue("Var_MES_Reference"), Me.Resources.GetStringValue("HtmlContainer_FileName_MES")}), Me.Resources)
             ' When the HTML file is missing or not ready, that state is returned as is. The
             ' container is not initialised and the base PreInit is skipped.
-            If oReady.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If oReady.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.[GetType]().ToString(), "PreInit")
                 Return oReady
             End If
@@ -259,7 +259,7 @@ Friend Class AU3x899015
         TraceHelp.FinTrace(Me.[GetType]().ToString(), "Test", "Ok")
         ' This always returns Ready without calling the base Test, so any base scoring step
         ' never runs for this unit.
-        Return New ReadyState(ReadyState.EnuReadyState.Ready)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
     End Function
 
     ''' <summary>

@@ -80,7 +80,7 @@ Class AU3x899016
     ''' </summary>
     ''' <returns>Retourne une instance de ReadyState</returns>
     Public Overrides Function PreInit() As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
-        Dim udtReadyState As Editions.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
+        Dim udtReadyState As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
         ' Essaie de trouver l'animation 
         Dim objCommon As New Tools.Common
         'Si la tentative d'ouverture a échoué
@@ -276,7 +276,7 @@ Class AU3x899016
         TraceHelp.FinTrace(MyBase.GetType.ToString(), "Test", "Ok")
         ' Ok is returned whatever the score; a wrong answer is reported through result, not
         ' through the ready state.
-        Return New Editions.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
+        Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     ''' <summary>
@@ -284,7 +284,7 @@ Class AU3x899016
     ''' </summary>
     ''' <returns>Retourne une instance de ReadyState</returns>
     Public Overrides Function TestComplete() As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
-        Dim objMessageBoxContent As New Editions.Mediaplus.Client.Plugin.Base.V1.Forms.MessageBoxContent
+        Dim objMessageBoxContent As New TelbeFen.Mediaplus.Client.Plugin.Base.V1.Forms.MessageBoxContent
         TraceHelp.DebutTrace(MyBase.GetType.ToString(), "TestComplete")
         Try
 
@@ -301,12 +301,12 @@ Class AU3x899016
             ' icon), and the container close and base TestComplete are skipped.
             objMessageBoxContent.Message = Resources.GetStringValue("General_Message_AP")
             objMessageBoxContent.Title = Resources.GetStringValue("MessageBox_Title_Warning")
-            objMessageBoxContent.Buttons = Windows.Forms.MessageBoxButtons.OK
-            objMessageBoxContent.Icon = Windows.Forms.MessageBoxIcon.Exclamation
+            objMessageBoxContent.Buttons = System.Windows.Forms.MessageBoxButtons.OK
+            objMessageBoxContent.Icon = System.Windows.Forms.MessageBoxIcon.Exclamation
 
             ' The trace is labelled with the state being returned.
             TraceHelp.FinTrace(MyBase.GetType.ToString(), "TestComplete", "ShowDialogAndWaitForManualAction")
-            Return New Editions.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction, objMessageBoxContent)
+            Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction, objMessageBoxContent)
         End Try
 
         Try

@@ -1,5 +1,5 @@
 Imports TelbeFen.Mediaplus.Client.Plugin.Base
-Imports Interop = Microsoft.Office.Interop
+Imports OfficeInterop = Microsoft.Office.Interop
 Imports Word = Microsoft.Office.Interop.Word
 Imports TelbeFen.Common.Exceptions
 

@@ -61,7 +61,7 @@ Partial Friend Class AU3x8808
             Dim myReadyState As Ressources.ReadyState = My.Component.PreInit.IsValidApplication(Me.Resources)
             ' A non-OK state returns before the working folder is emptied or the application is
             ' closed.
-            If myReadyState.ReadyState <> Ressources.ReadyState.EnuReadyState.OK Then
+            If myReadyState.ReadyState <> Ressources.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return myReadyState
             End If
@@ -197,7 +197,7 @@ Partial Friend Class AU3x8808
         Try
             'Etape 1 : Vérifications du logiciel et de l'application
             myReadyState = My.Component.PreTest.CommonTasks(Me.Resources, False)
-            If myReadyState.ReadyState <> Ressources.ReadyState.EnuReadyState.OK Then
+            If myReadyState.ReadyState <> Ressources.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
@@ -211,7 +211,7 @@ Partial Friend Class AU3x8808
                                                             Me.Paths)
             ' The document found in the working folder is returned through myDocument. Steps 4 and
             ' 6 use it.
-            If myReadyState.ReadyState <> Ressources.ReadyState.EnuReadyState.OK Then
+            If myReadyState.ReadyState <> Ressources.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
@@ -219,20 +219,20 @@ Partial Friend Class AU3x8808
             'Etape 4 : sélection de fenetre contenant le document du cache et sélection de l'option Visualisation de
             'la reconnaissance du style
             myReadyState = My.Component.PreTest.IsDocumentActive(Me.Resources, myDocument)
-            If myReadyState.ReadyState <> Ressources.ReadyState.EnuReadyState.OK Then
+            If myReadyState.ReadyState <> Ressources.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
 
             'Etape 5 : affichage document
             myReadyState = My.Component.PreTest.ViewIncorrect(Me.Resources)
-            If myReadyState.ReadyState <> Ressources.ReadyState.EnuReadyState.OK Then
+            If myReadyState.ReadyState <> Ressources.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
             'Etape 6 Vérifie que le nombre de paragraphe avant insertion=nombre de paragraphes après suppression
             myReadyState = My.Component.PreTest.IsNumberparagraphOK(Me.Resources, myDocument, Me.documentManager)
-            If myReadyState.ReadyState <> Ressources.ReadyState.EnuReadyState.OK Then
+            If myReadyState.ReadyState <> Ressources.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
@@ -276,7 +276,7 @@ Partial Friend Class AU3x8808
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_A")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return New ReadyState(ReadyState.EnuReadyState.OK)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
             End If
             ' myText is passed ByRef, and the text comparison below relies on it. It starts as
@@ -285,7 +285,7 @@ Partial Friend Class AU3x8808
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_SRF")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New ReadyState(ReadyState.EnuReadyState.OK)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
             ' Word ends each paragraph with a single carriage return (13). The bookmark text is
             ' accepted with or without the final paragraph mark after the second line. Any other
@@ -294,7 +294,7 @@ Partial Friend Class AU3x8808
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_B")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New ReadyState(ReadyState.EnuReadyState.OK)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             result.Score = 100
@@ -317,7 +317,7 @@ Partial Friend Class AU3x8808
         End Try
 
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New ReadyState(ReadyState.EnuReadyState.OK)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
     End Function
 #End Region
 #Region "TestComplete"
@@ -328,15 +328,15 @@ Partial Friend Class AU3x8808
             Dim myReadyState As Ressources.ReadyState = My.Component.TestComplete.CommonTasks(Me.Resources, False)
             ' Only Err closes the cache files without saving before returning. Any other non-OK
             ' state returns with the files left open and the user settings not restored.
-            If myReadyState.ReadyState <> Ressources.ReadyState.EnuReadyState.OK Then
+            If myReadyState.ReadyState <> Ressources.ReadyState.EnuReadyState.Ok Then
                 'où : -ni le document cache-a été modifié
                 '     -l'un des deux était introuvable,
-                If myReadyState.ReadyState = Ressources.ReadyState.EnuReadyState.Err Then
+                If myReadyState.ReadyState = Ressources.ReadyState.EnuReadyState.Ko Then
                     'Etape 1.5 : fermer le document cache SANS sauvegarde
 
                     Dim myCloseState As Ressources.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths(Me.Resources), Me.Resources)
                     ' When the close fails, its state is returned in place of the original Err.
-                    If myCloseState.ReadyState <> Ressources.ReadyState.EnuReadyState.OK Then
+                    If myCloseState.ReadyState <> Ressources.ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return myCloseState
                     End If
@@ -357,7 +357,7 @@ Partial Friend Class AU3x8808
             myReadyState = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
             ' A non-OK state here returns before RestoreUserParameters and before the Jalralor
             ' files are closed.
-            If myReadyState.ReadyState <> Ressources.ReadyState.EnuReadyState.OK Then
+            If myReadyState.ReadyState <> Ressources.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return myReadyState
             End If
@@ -367,14 +367,14 @@ Partial Friend Class AU3x8808
 
             'Etape 6 : fermeture des fichiers JALRALOR
             myReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths(Me.Resources), Me.Resources)
-            If myReadyState.ReadyState <> Ressources.ReadyState.EnuReadyState.OK Then
+            If myReadyState.ReadyState <> Ressources.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return myReadyState
             End If
 
             'Etape 7 : Procédures de sécurité
             myReadyState = My.Component.TestComplete.FinalTasks(Me.Resources)
-            If myReadyState.ReadyState <> Ressources.ReadyState.EnuReadyState.OK Then
+            If myReadyState.ReadyState <> Ressources.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return myReadyState
             End If
@@ -398,5 +398,30 @@ Partial Friend Class AU3x8808
 #End Region
 #End Region
 #End Region
+
+    ''' <summary>
+    ''' Vrai si le document a le signet de ce nom ; text reçoit alors son texte.
+    ''' </summary>
+    Private Function HasBookmark(ByVal document As Microsoft.Office.Interop.Word.Document, ByVal bookmarkName As String, ByRef text As String) As Boolean
+        Tools.TraceHelp.DebutTrace(Me.GetType.ToString, "HasBookmark")
+        Try
+            If Not document.Bookmarks.Exists(bookmarkName) Then
+                Tools.TraceHelp.FinTrace(Me.GetType.ToString, "HasBookmark", "False")
+                Return False
+            End If
+            text = document.Bookmarks(bookmarkName).Range.Text
+            Tools.TraceHelp.FinTrace(Me.GetType.ToString, "HasBookmark", "True")
+            Return True
+        Catch ex As TelbeFen.Common.Exceptions.WindowsApplicationException
+            Tools.TraceHelp.FinTrace(Me.GetType.ToString, "HasBookmark")
+            Throw
+        Catch ex As Exception
+            Dim err As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la recherche du signet " & bookmarkName & " de la classe : " & Me.GetType.ToString, ex)
+            err.ErrorNumber = enuExceptionNumber.AU3x8808_HasBookmark_Error
+            Trace.TraceError("Error : " & err.ToString)
+            Tools.TraceHelp.FinTrace(Me.GetType.ToString, "HasBookmark")
+            Throw err
+        End Try
+    End Function
 
 End Class

@@ -90,7 +90,7 @@ Namespace Global.TelbeFen.Mediaplus.Client.Plugin.Base.V1.Component
             End Get
         End Property
 
-        ''' <summary>The assigned unit being run, Nothing before the first and after the last.</summary>
+        ''' <summary>The assigned unit being run (Nothing before the first, or when it could not be created).</summary>
         Public ReadOnly Property CurrentAU As V1.AssignedUnit.Manager
             Get
                 Return pioCurrentAU
@@ -155,8 +155,10 @@ Namespace Global.TelbeFen.Mediaplus.Client.Plugin.Base.V1.Component
             pioPaths.pioBaseAnimatedAusUri = pioConfig.BaseAnimatedAusUri
         End Sub
 
+        ''' <summary>Completes the current assigned unit and starts the next; after the last one, the last stays current.</summary>
         Protected Overridable Sub ManageGoToNextAU()
             CompleteCurrentAU()
+            If pioIndex + 1 >= pioConfig.AssignedUnits.Count Then Return
             pioIndex += 1
             StartCurrentAU()
         End Sub

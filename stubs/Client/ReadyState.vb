@@ -33,8 +33,9 @@ Namespace Global.TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit
         Private ReadOnly pioState As EnuReadyState
         Private ReadOnly pioContent As V1.Forms.MessageBoxContent
 
+        ''' <summary>A phase that succeeded: every caller returns it after tracing "Ok".</summary>
         Public Sub New()
-            Me.New(EnuReadyState.None)
+            Me.New(EnuReadyState.Ok)
         End Sub
 
         Public Sub New(ByVal state As EnuReadyState)

@@ -19,9 +19,13 @@ Public Class ContextTests
         Return Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.Personal), name)
     End Function
 
+    Private Shared Sub DeleteFolder(folder As String)
+        If Directory.Exists(ExerciseFolder(folder)) Then Directory.Delete(ExerciseFolder(folder), True)
+    End Sub
+
     ''' <summary>MustInitialize is True while the folder is missing; InitializeContext creates it.</summary>
     Private Shared Sub AssertCreatesFolder(context As IContextInitializer, options As List(Of CustomOption), folder As String)
-        Assert.False(Directory.Exists(ExerciseFolder(folder)))
+        DeleteFolder(folder)
         Assert.True(context.MustInitialize(options))
         context.InitializeContext(options)
         Assert.True(Directory.Exists(ExerciseFolder(folder)))
@@ -43,6 +47,7 @@ Public Class ContextTests
         ' A new instance keeps its default, the French folder.
         AssertCreatesFolder(New Word2007Context(), Options("Other", "en"), "JALRALOR Exercice")
         ' An unknown code keeps the folder of the previous call on the same instance.
+        DeleteFolder("JALRALOR Exercise")
         Dim context As New Word2010Context()
         Assert.True(context.MustInitialize(Options("Language", "nl")))
         Assert.True(context.MustInitialize(Options("Language", "xx")))

@@ -79,7 +79,7 @@ Namespace Tools
         Public Function getCurrentDefaultFolder(ByVal folder As Microsoft.Office.Interop.Outlook.MAPIFolder) As Microsoft.Office.Interop.Outlook.OlDefaultFolders
             Dim folderType As Microsoft.Office.Interop.Outlook.OlDefaultFolders
 
-            DebutTrace("Common", "getCurrentDefaultFolderType")
+            TraceHelp.DebutTrace("Common", "getCurrentDefaultFolderType")
             Try
                 ' The first entry whose default folder path is found inside this folder's path
                 ' wins, compared without regard to case. A subfolder such as
@@ -92,18 +92,18 @@ Namespace Tools
                     End If
                 Next
             Catch ex As WindowsApplicationException
-                FinTrace("Common", "getCurrentDefaultFolderType")
+                TraceHelp.FinTrace("Common", "getCurrentDefaultFolderType")
                 Throw
             Catch ex As Exception
                 Dim myException As WindowsApplicationException = New WindowsApplicationException("Une erreur est survenue durant l'appel de la fonction Common.getCurrentDefaultFolderType pour la récupération du type du dossier actif", ex)
                 System.Diagnostics.Trace.TraceError("Error : " + myException.ToString)
-                FinTrace("Common", "getCurrentDefaultFolderType")
+                TraceHelp.FinTrace("Common", "getCurrentDefaultFolderType")
                 Throw myException
             End Try
 
             ' When nothing matches, the function ends without a Return and yields 0.
             ' restoreDefaultFolder reads 0 as "no folder type saved".
-            FinTrace("Common", "getCurrentDefaultFolderType")
+            TraceHelp.FinTrace("Common", "getCurrentDefaultFolderType")
         End Function
 
         ''' <summary>
@@ -202,7 +202,7 @@ Namespace Tools
         Public Function getFolderType(ByVal folder As Microsoft.Office.Interop.Outlook.MAPIFolder) As OlItemType
             Dim oType As OlDefaultFolders
 
-            DebutTrace("Common", "getCurrentDefaultFolderType")
+            TraceHelp.DebutTrace("Common", "getCurrentDefaultFolderType")
             Try
                 ' The first matching item type is returned. A folder whose item type is not in the
                 ' list yields 0, the same value as olMailItem.
@@ -212,16 +212,16 @@ Namespace Tools
                     End If
                 Next
             Catch ex As WindowsApplicationException
-                FinTrace("Common", "getCurrentDefaultFolderType")
+                TraceHelp.FinTrace("Common", "getCurrentDefaultFolderType")
                 Throw
             Catch ex As Exception
                 Dim myException As WindowsApplicationException = New WindowsApplicationException("Une erreur est survenue durant l'appel de la fonction Common.getCurrentDefaultFolderType pour la récupération du type du dossier actif", ex)
                 System.Diagnostics.Trace.TraceError("Error : " + myException.ToString)
-                FinTrace("Common", "getCurrentDefaultFolderType")
+                TraceHelp.FinTrace("Common", "getCurrentDefaultFolderType")
                 Throw myException
             End Try
 
-            FinTrace("Common", "getCurrentDefaultFolderType")
+            TraceHelp.FinTrace("Common", "getCurrentDefaultFolderType")
         End Function
 
         ''' <summary>
@@ -250,17 +250,17 @@ Namespace Tools
         Public Function getItemFromId(ByVal entryId As String, ByVal storeId As String) As Object
             Dim Item As Object = Nothing
 
-            DebutTrace("Common", "getItemFromId")
+            TraceHelp.DebutTrace("Common", "getItemFromId")
             Try
                 ' An invalid or stale id returns Nothing instead of throwing.
                 Item = My.Component.ApplicationManager.Application.GetNamespace("MAPI").GetItemFromID(entryId, storeId)
             Catch ex As Exception
-                FinTrace("Common", "getItemFromId")
+                TraceHelp.FinTrace("Common", "getItemFromId")
                 Return Nothing
 
             End Try
 
-            FinTrace("Common", "getItemFromId")
+            TraceHelp.FinTrace("Common", "getItemFromId")
 
             Return Item
         End Function
@@ -278,7 +278,7 @@ Namespace Tools
             Dim calendarView As Microsoft.Office.Interop.Outlook.CalendarView = Nothing
             Dim lastFodler As Microsoft.Office.Interop.Outlook.MAPIFolder = Nothing
 
-            DebutTrace("Common", "restoreDefaultFolder")
+            TraceHelp.DebutTrace("Common", "restoreDefaultFolder")
             Try
                 '22307 - ( 20/11/2014 ) : Cas de 2 explorer(dont 1 minimisé), RCMD fermée
                 lastFodler = getFolderFromId(userParameters.activeFolderEntryId, userParameters.activeFolderStoreId)
@@ -340,14 +340,14 @@ Namespace Tools
 
             Catch ex As Exception
                 System.Diagnostics.Trace.TraceError("Error : " + ex.ToString)
-                FinTrace("Common", "restoreDefaultFolder")
+                TraceHelp.FinTrace("Common", "restoreDefaultFolder")
             Finally
                 defaultFolderIfNoFolderAvailable = Nothing
                 lastFodler = Nothing
                 explorer = Nothing
                 view = Nothing
             End Try
-            FinTrace("Common", "restoreDefaultFolder")
+            TraceHelp.FinTrace("Common", "restoreDefaultFolder")
 
         End Sub
 
@@ -361,7 +361,7 @@ Namespace Tools
             Dim exp As Microsoft.Office.Interop.Outlook.Explorer = Nothing
             Dim oMAPIFolder As Microsoft.Office.Interop.Outlook.MAPIFolder = Nothing
 
-            DebutTrace("Common", "displayExplorer")
+            TraceHelp.DebutTrace("Common", "displayExplorer")
             Try
                 oMAPIFolder = My.Component.ApplicationManager.Application.GetNamespace("MAPI").GetDefaultFolder(olTypefolder)
                 If My.Component.ApplicationManager.Application.Explorers.Count = 0 Then
@@ -382,19 +382,19 @@ Namespace Tools
                 ' active explorer's caption.
                 disableBackstageMode()
             Catch ex As WindowsApplicationException
-                FinTrace("Common", "displayExplorer")
+                TraceHelp.FinTrace("Common", "displayExplorer")
                 Throw
             Catch ex As Exception
                 Dim myException As WindowsApplicationException = New WindowsApplicationException("Une erreur est survenue durant l'appel de la fonction Common.displayExplorer pour afficher l'explorateur au départ du point", ex)
                 System.Diagnostics.Trace.TraceError("Error : " + myException.ToString)
-                FinTrace("Common", "displayExplorer")
+                TraceHelp.FinTrace("Common", "displayExplorer")
                 Throw myException
             Finally
                 oMAPIFolder = Nothing
                 exp = Nothing
             End Try
 
-            FinTrace("Common", "displayExplorer")
+            TraceHelp.FinTrace("Common", "displayExplorer")
         End Sub
 
 
@@ -404,23 +404,23 @@ Namespace Tools
         ''' <param name="folder">Dossier</param>
         ''' <remarks></remarks>
         Public Sub displayFolder(ByVal folder As Microsoft.Office.Interop.Outlook.MAPIFolder)
-            DebutTrace("Common", "displayFolder")
+            TraceHelp.DebutTrace("Common", "displayFolder")
             Try
                 ' With no explorer open, nothing is shown and no error is raised.
                 If My.Component.ApplicationManager.Application.Explorers.Count > 0 Then
                     My.Component.ApplicationManager.Application.ActiveExplorer.SelectFolder(folder)
                 End If
             Catch ex As WindowsApplicationException
-                FinTrace("Common", "displayFolder")
+                TraceHelp.FinTrace("Common", "displayFolder")
                 Throw
             Catch ex As Exception
                 Dim myException As WindowsApplicationException = New WindowsApplicationException("Une erreur est survenue durant l'appel de la fonction Common.displayFolder pour l'affichage d'un dossier dans l'explorateur actif", ex)
                 System.Diagnostics.Trace.TraceError("Error : " + myException.ToString)
-                FinTrace("Common", "displayFolder")
+                TraceHelp.FinTrace("Common", "displayFolder")
                 Throw myException
             End Try
 
-            FinTrace("Common", "displayFolder")
+            TraceHelp.FinTrace("Common", "displayFolder")
         End Sub
         ''' <summary>
         ''' Permet de recuperer un objet à partir d'un inspector ouvert.
@@ -432,7 +432,7 @@ Namespace Tools
         Public Function getObjectTaggedFromInspector(ByVal TagName As String, ByVal eType As Microsoft.Office.Interop.Outlook.OlItemType) As Object
             Dim currentItem As Object = Nothing
 
-            DebutTrace("Common", "getObjectTaggedFromInspector")
+            TraceHelp.DebutTrace("Common", "getObjectTaggedFromInspector")
             Try
                 currentItem = My.Component.ApplicationManager.Application.CreateItem(eType)
 
@@ -447,12 +447,12 @@ Namespace Tools
                     End If
                 Next
             Catch ex As WindowsApplicationException
-                FinTrace("Common", "getObjectTaggedFromInspector")
+                TraceHelp.FinTrace("Common", "getObjectTaggedFromInspector")
                 Throw
             Catch ex As Exception
                 Dim myException As WindowsApplicationException = New WindowsApplicationException("Une erreur est survenue durant l'appel de la fonction Common.getObjectTagFromInspector pour l'obtention d'un objet à partir de sa fenêtre ouverte", ex)
                 System.Diagnostics.Trace.TraceError("Error : " + myException.ToString)
-                FinTrace("Common", "getObjectTaggedFromInspector")
+                TraceHelp.FinTrace("Common", "getObjectTaggedFromInspector")
                 Throw myException
             Finally
                 ' The created item is never saved or displayed; only the reference is released
@@ -460,7 +460,7 @@ Namespace Tools
                 currentItem = Nothing
             End Try
 
-            FinTrace("Common", "getObjectTaggedFromInspector")
+            TraceHelp.FinTrace("Common", "getObjectTaggedFromInspector")
             Return Nothing
         End Function
 
@@ -473,17 +473,17 @@ Namespace Tools
         ''' <remarks></remarks>
         Private Function getView(ByVal folder As Microsoft.Office.Interop.Outlook.MAPIFolder, ByVal viewName As String) As Microsoft.Office.Interop.Outlook.View
             Dim view As Object = Nothing
-            DebutTrace("Common", "getView")
+            TraceHelp.DebutTrace("Common", "getView")
             Try
                 ' Views is indexed by name. An unknown name or any other failure gives Nothing,
                 ' and restoreDefaultFolder then skips Apply.
                 view = folder.GetType().InvokeMember("Views", System.Reflection.BindingFlags.GetProperty, Nothing, folder, New Object() {viewName})
             Catch ex As Exception
-                FinTrace("Common", "getView")
+                TraceHelp.FinTrace("Common", "getView")
                 Return Nothing
 
             End Try
-            FinTrace("Common", "getView")
+            TraceHelp.FinTrace("Common", "getView")
             Return view
         End Function
         ''' <summary>
@@ -494,15 +494,15 @@ Namespace Tools
         ''' <remarks></remarks>
         Public Function getUserProperties(ByVal item As Object) As UserProperties
             Dim userProperties As UserProperties = Nothing
-            DebutTrace("Common", "getUserProperties")
+            TraceHelp.DebutTrace("Common", "getUserProperties")
             Try
                 ' Any failure, including an object without UserProperties, returns Nothing.
                 userProperties = item.GetType.InvokeMember("userProperties", Reflection.BindingFlags.GetProperty, Nothing, item, {})
             Catch ex As Exception
-                FinTrace("Common", "getUserProperties")
+                TraceHelp.FinTrace("Common", "getUserProperties")
                 Return Nothing
             End Try
-            FinTrace("Common", "getUserProperties")
+            TraceHelp.FinTrace("Common", "getUserProperties")
             Return userProperties
         End Function
 
@@ -515,7 +515,7 @@ Namespace Tools
             Dim filesInfo() As String
             Dim directories() As String
 
-            DebutTrace("Common", "emptyTheFolder")
+            TraceHelp.DebutTrace("Common", "emptyTheFolder")
             ' Only the contents are removed; pathDirectory itself is never deleted. A missing path
             ' does nothing.
             If System.IO.Directory.Exists(pathDirectory) Then
@@ -583,7 +583,7 @@ Namespace Tools
                     Next folders
                 End If
             End If
-            FinTrace("Common", "emptyTheFolder")
+            TraceHelp.FinTrace("Common", "emptyTheFolder")
         End Sub
 
         ''' <summary>
@@ -595,7 +595,7 @@ Namespace Tools
         Public Function isInspectorOpened(ByVal inspector As Inspector) As Boolean
 
 
-            DebutTrace("Common", "isInspectorOpened")
+            TraceHelp.DebutTrace("Common", "isInspectorOpened")
             Try
                 If inspector IsNot Nothing Then
                     ' Récupérer le handler associé à un maitre détail
@@ -619,15 +619,15 @@ Namespace Tools
 
 
             Catch ex As WindowsApplicationException
-                FinTrace("Common", "isInspectorOpened")
+                TraceHelp.FinTrace("Common", "isInspectorOpened")
                 Throw
             Catch ex As Exception
                 Dim myException As WindowsApplicationException = New WindowsApplicationException("Une erreur est survenue durant l'appel de la fonction Common.isInspectorOpened pour la vérification de l'ouverture d'un inspector à partir de sa fenêtre", ex)
                 System.Diagnostics.Trace.TraceError("Error : " + myException.ToString)
-                FinTrace("Common", "isInspectorOpened")
+                TraceHelp.FinTrace("Common", "isInspectorOpened")
                 Throw myException
             End Try
-            FinTrace("Common", "isInspectorOpened")
+            TraceHelp.FinTrace("Common", "isInspectorOpened")
 
 
         End Function
@@ -640,7 +640,7 @@ Namespace Tools
         ''' <remarks>Ticket 3422 : developpement plugin outlook 2003 et 2007</remarks>
         Public Function getClassProperty(ByVal item As Object) As String
             Dim messageClass As String = ""
-            DebutTrace("Common", "getClassProperty")
+            TraceHelp.DebutTrace("Common", "getClassProperty")
             Try
                 ' A folder has no MessageClass, so its DefaultMessageClass is read instead.
                 If TypeOf (item) Is MAPIFolder Then
@@ -649,11 +649,11 @@ Namespace Tools
                     messageClass = item.GetType().InvokeMember("MessageClass", System.Reflection.BindingFlags.GetProperty, Nothing, item, {}).ToString
                 End If
             Catch ex As Exception
-                FinTrace("Common", "getClassProperty")
+                TraceHelp.FinTrace("Common", "getClassProperty")
                 ' On any failure the empty string is returned instead of throwing.
                 Return messageClass
             End Try
-            FinTrace("Common", "getClassProperty")
+            TraceHelp.FinTrace("Common", "getClassProperty")
             Return messageClass
         End Function
 
@@ -668,17 +668,17 @@ Namespace Tools
 
             Dim folder As Microsoft.Office.Interop.Outlook.MAPIFolder = Nothing
 
-            DebutTrace("Common", "getFolderByName")
+            TraceHelp.DebutTrace("Common", "getFolderByName")
             ' Only direct children are searched. The name must match exactly, including case, and
             ' the first match is returned.
             For Each folder In rootFolder.Folders
                 If folder.Name = nameFolder Then
-                    FinTrace("Common", "getFolderByName")
+                    TraceHelp.FinTrace("Common", "getFolderByName")
                     Return folder
                 End If
             Next
 
-            FinTrace("Common", "getFolderByName")
+            TraceHelp.FinTrace("Common", "getFolderByName")
             Return Nothing
 
         End Function
@@ -693,16 +693,16 @@ Namespace Tools
         Private Function getFolderFromId(ByVal entryId As String, ByVal storeId As String) As Microsoft.Office.Interop.Outlook.MAPIFolder
             Dim oMAPIFolder As Microsoft.Office.Interop.Outlook.MAPIFolder = Nothing
 
-            DebutTrace("Common", "getFolderFromId")
+            TraceHelp.DebutTrace("Common", "getFolderFromId")
             Try
                 oMAPIFolder = My.Component.ApplicationManager.Application.GetNamespace("MAPI").GetFolderFromID(entryId, storeId)
             Catch ex As Exception
-                FinTrace("Common", "getFolderFromId")
+                TraceHelp.FinTrace("Common", "getFolderFromId")
                 Return Nothing
 
             End Try
 
-            FinTrace("Common", "getFolderFromId")
+            TraceHelp.FinTrace("Common", "getFolderFromId")
             Return oMAPIFolder
         End Function
 

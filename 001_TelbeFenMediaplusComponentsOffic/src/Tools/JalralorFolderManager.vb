@@ -18,7 +18,7 @@ Namespace Tools
     ''' </summary>
     Friend Class JalralorFolderManager
 
-        Private commonHelper As Common
+        Private commonHelper As Tools.Common
 
 
 #Region "Sort"
@@ -58,7 +58,7 @@ Namespace Tools
 #Region "New"
 
         Public Sub New()
-            commonHelper = New Common
+            commonHelper = New Tools.Common
         End Sub
 #End Region
 

@@ -6,6 +6,9 @@ Namespace Tools
 ''' </summary>
 Public Class TraceHelp
 
+    ''' <summary>Nom de composant des traces de l'ApplicationManager</summary>
+    Public Const componentName As String = "ApplicationManager"
+
     ''' <summary>
     ''' Alternative a System.Diagnostics.Trace.WriteLine(Ending function)
     ''' Laisse une trace du type :   FIN function classe.fonction

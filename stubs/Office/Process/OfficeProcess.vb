@@ -51,8 +51,9 @@ Public Module OfficeProcess
             End Try
         End If
         ' Started in the background by a shell, so that it is not this process's own child: Mono names
-        ' its own children after the file it started, not after the program that runs.
-        Dim info As New ProcessStartInfo("/bin/sh", "-c '""$0"" ""$@"" & echo $!' """ & named & """ """ & GetType(OfficeProcess).Assembly.Location & """ " & application & " " & version) With {
+        ' its own children after the file it started, not after the program that runs. The shell waits
+        ' for it, so that it is reaped as soon as it ends.
+        Dim info As New ProcessStartInfo("/bin/sh", "-c '""$0"" ""$@"" & echo $!; wait' """ & named & """ """ & GetType(OfficeProcess).Assembly.Location & """ " & application & " " & version) With {
             .UseShellExecute = False, .RedirectStandardOutput = True}
         Using shell As Process = Process.Start(info)
             Dim id As Integer = CInt(shell.StandardOutput.ReadLine())

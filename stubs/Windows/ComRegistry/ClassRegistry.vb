@@ -11,9 +11,15 @@ Namespace Global.ComRegistry
         Private Sub New()
         End Sub
 
+        ''' <summary>
+        ''' Les ProgID retirés du registre, comme sur une machine où cette application n'est pas
+        ''' installée (seul un test en retire).
+        ''' </summary>
+        Public Shared ReadOnly Property Unregistered As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+
         ''' <summary>Le type enregistré sous ce ProgID, ou Nothing s'il n'y en a aucun.</summary>
         Public Shared Function GetTypeFromProgID(progId As String) As Type
-            If String.IsNullOrEmpty(progId) Then Return Nothing
+            If String.IsNullOrEmpty(progId) OrElse Unregistered.Contains(progId) Then Return Nothing
             Dim seen As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
             Dim pending As New Queue(Of Assembly)(AppDomain.CurrentDomain.GetAssemblies())
             While pending.Count > 0

@@ -28,7 +28,7 @@ Friend NotInheritable Class ApplicationManager
     ''' Outlook interop application
     ''' </summary>
     ''' <remarks></remarks>
-    Private Shared outlookApp As Outlook.Application
+    Private Shared outlookApp As Microsoft.Office.Interop.Outlook.Application
 
     ''' <summary>
     ''' html container manager to instancied
@@ -66,7 +66,7 @@ Friend NotInheritable Class ApplicationManager
     ''' <value></value>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Friend Shared ReadOnly Property Application As Outlook.Application
+    Friend Shared ReadOnly Property Application As Microsoft.Office.Interop.Outlook.Application
         Get
             Return outlookApp
         End Get
@@ -253,7 +253,7 @@ Friend NotInheritable Class ApplicationManager
 
                 ' spawn explorer if possible (basicly fix for beta while migrating to RTM)
                 If outlookApp.Session.CurrentProfileName IsNot Nothing AndAlso outlookApp.Explorers.Count = 0 Then
-                    outlookApp.Explorers.Add(Application.GetNamespace("MAPI").GetDefaultFolder(Outlook.OlDefaultFolders.olFolderDrafts), Outlook.OlFolderDisplayMode.olFolderDisplayNormal)
+                    outlookApp.Explorers.Add(Application.GetNamespace("MAPI").GetDefaultFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderDrafts), Microsoft.Office.Interop.Outlook.OlFolderDisplayMode.olFolderDisplayNormal)
                 End If
 
                 outlookApp.Quit()
@@ -373,7 +373,7 @@ Friend NotInheritable Class ApplicationManager
                 isAppliExist = True
             End If
 
-            outlookApp = New Outlook.ApplicationClass()
+            outlookApp = New Microsoft.Office.Interop.Outlook.ApplicationClass()
 
             ' After the client is created the total is taken again. If no process is running with
             ' that total (for example 1200 + 3400 = 4600), the Id taken before creation is used
@@ -460,7 +460,7 @@ Friend NotInheritable Class ApplicationManager
                 outlookApp.ActiveExplorer.Display()
                 outlookApp.ActiveExplorer.Activate()
 
-                outlookApp.ActiveExplorer.WindowState = Outlook.OlWindowState.olMaximized
+                outlookApp.ActiveExplorer.WindowState = Microsoft.Office.Interop.Outlook.OlWindowState.olMaximized
                 AppActivate(outlookProcess.Id)
 
                 dialogBox.setForeGroundHwnd(foregroundHwnd)
@@ -580,7 +580,7 @@ Friend NotInheritable Class ApplicationManager
     Private Shared Function isStillApplication() As Boolean
 
         ' Check if this object was disposed or NULL
-        Dim currentExplorer As Outlook.Explorer = Nothing
+        Dim currentExplorer As Microsoft.Office.Interop.Outlook.Explorer = Nothing
 
         Try
             currentExplorer = outlookApp.ActiveExplorer()
@@ -704,7 +704,7 @@ Friend NotInheritable Class ApplicationManager
     ''' </summary>
     ''' <remarks></remarks>
     Friend Shared Sub ShowApplication()
-        Dim outlk As Outlook.Explorer = Nothing
+        Dim outlk As Microsoft.Office.Interop.Outlook.Explorer = Nothing
         TraceHelp.DebutTrace(TraceHelp.componentName, "ShowApplication")
 
         Try
@@ -714,8 +714,8 @@ Friend NotInheritable Class ApplicationManager
 
                 If outlookApp.Explorers.Count = 0 Then
                     outlk = _
-                                outlookApp.Explorers.Add(outlookApp.GetNamespace("MAPI").GetDefaultFolder(Outlook.OlDefaultFolders.olFolderDrafts), _
-                                Outlook.OlFolderDisplayMode.olFolderDisplayNormal)
+                                outlookApp.Explorers.Add(outlookApp.GetNamespace("MAPI").GetDefaultFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderDrafts), _
+                                Microsoft.Office.Interop.Outlook.OlFolderDisplayMode.olFolderDisplayNormal)
 
                     '(PROD 27271)
                     outlk.Display()

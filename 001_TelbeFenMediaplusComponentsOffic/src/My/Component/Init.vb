@@ -36,7 +36,7 @@ Friend NotInheritable Class Init
 
 
             TraceHelp.FinTrace("Init", Reflection.MethodInfo.GetCurrentMethod().Name, "Ok")
-            Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Complet)
+            Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
         Catch ex As TelbeFen.Common.Exceptions.WindowsApplicationException
             ' An already wrapped exception is rethrown unchanged, so the error number set at a
@@ -56,10 +56,10 @@ Friend NotInheritable Class Init
     End Function
 
     ''' <summary>
-    ''' Runs to finish the init of each question. It returns nothing, so a failure shows only as an
+    ''' Runs to finish the init of each question. It answers Ok; a failure shows only as an
     ''' exception coded 42506410.
     ''' </summary>
-    Friend Shared Sub FinalTasks()
+    Friend Shared Function FinalTasks() As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
 
         TraceHelp.FinTrace("Init", Reflection.MethodInfo.GetCurrentMethod().Name)
         Try
@@ -77,7 +77,8 @@ Friend NotInheritable Class Init
         End Try
 
         TraceHelp.FinTrace("Init", Reflection.MethodInfo.GetCurrentMethod().Name)
-    End Sub
+        Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
+    End Function
 
 End Class
 End Namespace

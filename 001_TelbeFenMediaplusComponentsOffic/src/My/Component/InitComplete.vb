@@ -37,7 +37,7 @@ Friend NotInheritable Class InitComplete
 
 
             TraceHelp.FinTrace("InitComplete", Reflection.MethodInfo.GetCurrentMethod().Name, "Ok")
-            Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Complet)
+            Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
         Catch ex As TelbeFen.Common.Exceptions.WindowsApplicationException
             ' A rethrow keeps the error number and cause given by the lower level.
@@ -63,7 +63,7 @@ Friend NotInheritable Class InitComplete
         Try
 
             TraceHelp.FinTrace("InitComplete", Reflection.MethodInfo.GetCurrentMethod().Name, "Ok")
-            Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Complet)
+            Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
         Catch ex As TelbeFen.Common.Exceptions.WindowsApplicationException
             TraceHelp.FinTrace("InitComplete", Reflection.MethodInfo.GetCurrentMethod().Name)

@@ -42,7 +42,7 @@ Namespace My.Component
         ''' <summary>
         ''' These instances are shared by all calls to the class, because every member is Shared.
         ''' </summary>
-        Private Shared commonTools As New Common
+        Private Shared commonTools As New Tools.Common
         Private Shared jalralorManager As New JalralorFolderManager
         Private Shared dialogBoxTool As New DialogBox
 
@@ -60,18 +60,18 @@ Namespace My.Component
         Friend Shared Function isCorrectAccount() As AssignedUnit.ReadyState
 
             ' A local Common is used here, not the shared commonTools instance.
-            Dim commonCore As New Common
+            Dim commonCore As New Tools.Common
             Dim msgBox As MessageBoxContent = Nothing
 
             ' Trace
             TraceHelp.DebutTrace(NameOf(PreInit), NameOf(isCorrectAccount))
 
             Try
-                If commonCore.getCurrentAccountType() = Common.enuAccountType.EAS Then
+                If commonCore.getCurrentAccountType() = Tools.Common.enuAccountType.EAS Then
                     msgBox = New MessageBoxContent With
                         {
-                            .Message = AuResources.GetStringValue("General_Message_G"),
-                            .Title = AuResources.GetStringValue("MessageBox_Title_Warning"),
+                            .Message = Resources.AuResources.GetStringValue("General_Message_G"),
+                            .Title = Resources.AuResources.GetStringValue("MessageBox_Title_Warning"),
                             .Buttons = MessageBoxButtons.OK,
                             .Icon = MessageBoxIcon.Warning
                         }
@@ -111,7 +111,7 @@ Namespace My.Component
 
             Try
 
-                AuResources = resources
+                My.Component.Resources.AuResources = resources
 
                 ' Trace
                 Trace.TraceInformation("Retour : Ok")
@@ -162,8 +162,8 @@ Namespace My.Component
                 If Not commonTools.isProfilConnected() Then
                     msgBox = New MessageBoxContent With
                         {
-                            .Message = AuResources.GetStringValue("General_Message_E"),
-                            .Title = AuResources.GetStringValue("MessageBox_Title_Warning"),
+                            .Message = Resources.AuResources.GetStringValue("General_Message_E"),
+                            .Title = Resources.AuResources.GetStringValue("MessageBox_Title_Warning"),
                             .Buttons = MessageBoxButtons.OK,
                             .Icon = MessageBoxIcon.Warning
                         }
@@ -229,13 +229,13 @@ Namespace My.Component
                 ' them. Swapping these steps would save nothing but Nothing values.
                 rkRegistrationKey = commonTools.getMruRegKey()
                 If Not (rkRegistrationKey Is Nothing) Then
-                    userParameters.businessCardMRU = rkRegistrationKey.GetValue(commonTools.getNameMruKey(Common.eMruType.businessCardMRU))
-                    userParameters.contactMRU = rkRegistrationKey.GetValue(commonTools.getNameMruKey(Common.eMruType.contactMRU))
-                    userParameters.fileOpenMRU = rkRegistrationKey.GetValue(commonTools.getNameMruKey(Common.eMruType.fileOpenMRU))
-                    userParameters.insertMRU = rkRegistrationKey.GetValue(commonTools.getNameMruKey(Common.eMruType.insertMRU))
-                    userParameters.moveFolderMRU = rkRegistrationKey.GetValue(commonTools.getNameMruKey(Common.eMruType.moveFolderMRU))
-                    userParameters.newMailMRU = rkRegistrationKey.GetValue(commonTools.getNameMruKey(Common.eMruType.newMailMRU))
-                    userParameters.searchMRU = rkRegistrationKey.GetValue(commonTools.getNameMruKey(Common.eMruType.searchMRU))
+                    userParameters.businessCardMRU = rkRegistrationKey.GetValue(commonTools.getNameMruKey(Tools.Common.eMruType.businessCardMRU))
+                    userParameters.contactMRU = rkRegistrationKey.GetValue(commonTools.getNameMruKey(Tools.Common.eMruType.contactMRU))
+                    userParameters.fileOpenMRU = rkRegistrationKey.GetValue(commonTools.getNameMruKey(Tools.Common.eMruType.fileOpenMRU))
+                    userParameters.insertMRU = rkRegistrationKey.GetValue(commonTools.getNameMruKey(Tools.Common.eMruType.insertMRU))
+                    userParameters.moveFolderMRU = rkRegistrationKey.GetValue(commonTools.getNameMruKey(Tools.Common.eMruType.moveFolderMRU))
+                    userParameters.newMailMRU = rkRegistrationKey.GetValue(commonTools.getNameMruKey(Tools.Common.eMruType.newMailMRU))
+                    userParameters.searchMRU = rkRegistrationKey.GetValue(commonTools.getNameMruKey(Tools.Common.eMruType.searchMRU))
                     commonTools.deleteMruValues(rkRegistrationKey)
                 End If
                 ' Trace
@@ -314,13 +314,13 @@ Namespace My.Component
                 ' Unlike SaveRegistryValues, this only reads the MRU values and leaves them in the
                 ' registry.
                 If Not (rkRegistrationKey Is Nothing) Then
-                    userParameters.businessCardMRU = rkRegistrationKey.GetValue(commonTools.getNameMruKey(Common.eMruType.businessCardMRU))
-                    userParameters.contactMRU = rkRegistrationKey.GetValue(commonTools.getNameMruKey(Common.eMruType.contactMRU))
-                    userParameters.fileOpenMRU = rkRegistrationKey.GetValue(commonTools.getNameMruKey(Common.eMruType.fileOpenMRU))
-                    userParameters.insertMRU = rkRegistrationKey.GetValue(commonTools.getNameMruKey(Common.eMruType.insertMRU))
-                    userParameters.moveFolderMRU = rkRegistrationKey.GetValue(commonTools.getNameMruKey(Common.eMruType.moveFolderMRU))
-                    userParameters.newMailMRU = rkRegistrationKey.GetValue(commonTools.getNameMruKey(Common.eMruType.newMailMRU))
-                    userParameters.searchMRU = rkRegistrationKey.GetValue(commonTools.getNameMruKey(Common.eMruType.searchMRU))
+                    userParameters.businessCardMRU = rkRegistrationKey.GetValue(commonTools.getNameMruKey(Tools.Common.eMruType.businessCardMRU))
+                    userParameters.contactMRU = rkRegistrationKey.GetValue(commonTools.getNameMruKey(Tools.Common.eMruType.contactMRU))
+                    userParameters.fileOpenMRU = rkRegistrationKey.GetValue(commonTools.getNameMruKey(Tools.Common.eMruType.fileOpenMRU))
+                    userParameters.insertMRU = rkRegistrationKey.GetValue(commonTools.getNameMruKey(Tools.Common.eMruType.insertMRU))
+                    userParameters.moveFolderMRU = rkRegistrationKey.GetValue(commonTools.getNameMruKey(Tools.Common.eMruType.moveFolderMRU))
+                    userParameters.newMailMRU = rkRegistrationKey.GetValue(commonTools.getNameMruKey(Tools.Common.eMruType.newMailMRU))
+                    userParameters.searchMRU = rkRegistrationKey.GetValue(commonTools.getNameMruKey(Tools.Common.eMruType.searchMRU))
                 End If
 
                 ' Trace
@@ -358,7 +358,7 @@ Namespace My.Component
             Try
 
                 ' Si la boite de dialogue de sélection du profil est ouverte alors on la ferme
-                If Not ApplicationManager.GetExistingProcess(AuResources.GetStringValue("ApplicationProcessName")) Is Nothing Then
+                If Not ApplicationManager.GetExistingProcess(Resources.AuResources.GetStringValue("ApplicationProcessName")) Is Nothing Then
                     ' Ferme la fenetre de sélection du profil
                     dialogBoxTool.closeExcludeDialogBox(ApplicationManager.getProcess.MainWindowHandle)
                 End If
@@ -366,8 +366,8 @@ Namespace My.Component
                 ' Vérifie que l'application n'est pas occupée
                 If Not ApplicationManager.getProcess Is Nothing AndAlso ApplicationManager.IsApplicationBusy() Then
                     With msgBox
-                        .Message = AuResources.GetStringValue("General_Message_AL")
-                        .Title = AuResources.GetStringValue("MessageBox_Title_Warning")
+                        .Message = Resources.AuResources.GetStringValue("General_Message_AL")
+                        .Title = Resources.AuResources.GetStringValue("MessageBox_Title_Warning")
                         .Buttons = MessageBoxButtons.OK
                         .Icon = MessageBoxIcon.Warning
                     End With
@@ -451,10 +451,10 @@ Namespace My.Component
             Try
 
                 ' Vérifie que l'application existe
-                If System.Type.GetTypeFromProgID("Outlook.Application.15") Is Nothing Then
+                If ComRegistry.ClassRegistry.GetTypeFromProgID("Outlook.Application.15") Is Nothing Then
                     With msgBox
-                        .Message = AuResources.GetStringValue("General_Message_E")
-                        .Title = AuResources.GetStringValue("MessageBox_Title_Warning")
+                        .Message = Resources.AuResources.GetStringValue("General_Message_E")
+                        .Title = Resources.AuResources.GetStringValue("MessageBox_Title_Warning")
                         .Buttons = MessageBoxButtons.OK
                         .Icon = MessageBoxIcon.Warning
                     End With
@@ -466,8 +466,8 @@ Namespace My.Component
                 If commonTools.getCurrentProfileName() Is Nothing Then
 
                     With msgBox
-                        .Message = AuResources.GetStringValue("General_Message_E")
-                        .Title = AuResources.GetStringValue("MessageBox_Title_Warning")
+                        .Message = Resources.AuResources.GetStringValue("General_Message_E")
+                        .Title = Resources.AuResources.GetStringValue("MessageBox_Title_Warning")
                         .Buttons = MessageBoxButtons.OK
                         .Icon = MessageBoxIcon.Warning
                     End With
@@ -515,8 +515,8 @@ Namespace My.Component
 
                     If Not finTempo.Exists Then
                         With msgBox
-                            .Message = AuResources.GetStringValue("General_Message_AZ")
-                            .Title = AuResources.GetStringValue("MessageBox_Title_Warning")
+                            .Message = Resources.AuResources.GetStringValue("General_Message_AZ")
+                            .Title = Resources.AuResources.GetStringValue("MessageBox_Title_Warning")
                             .Buttons = MessageBoxButtons.OK
                             .Icon = MessageBoxIcon.Warning
                         End With

@@ -179,7 +179,7 @@ Namespace My.Component
         ''' The folder only has to be selected in the active explorer. Because the user can fix this
         ''' by clicking the folder, the result is a wait rather than a restart.
         ''' </summary>
-        Friend Shared Function isFolderActive(Folder As Outlook.MAPIFolder) As ReadyState
+        Friend Shared Function isFolderActive(Folder As Microsoft.Office.Interop.Outlook.MAPIFolder) As ReadyState
             Dim oMessageBoxContent As New MessageBoxContent
             AssignedUnits.Tools.TraceHelp.DebutTrace("PreTest", "isFolderActive")
             Try
@@ -213,7 +213,7 @@ Namespace My.Component
         ''' A folder reference of Nothing means the exercise folder could not be found, so the
         ''' exercise has to start again.
         ''' </summary>
-        Friend Shared Function FolderExists(Folder As Outlook.MAPIFolder) As ReadyState
+        Friend Shared Function FolderExists(Folder As Microsoft.Office.Interop.Outlook.MAPIFolder) As ReadyState
             Dim oMessageBoxContent As New MessageBoxContent
             AssignedUnits.Tools.TraceHelp.DebutTrace("PreTest", "FolderExists")
             Try
@@ -246,7 +246,7 @@ Namespace My.Component
         ''' addition or deletion forces a restart. A non-numeric resource value makes
         ''' Convert.ToInt32 throw, and the exception is wrapped below.
         ''' </summary>
-        Friend Shared Function isJalralorFolderNumberItemsCorrect(jalralorFolder As Outlook.MAPIFolder) As ReadyState
+        Friend Shared Function isJalralorFolderNumberItemsCorrect(jalralorFolder As Microsoft.Office.Interop.Outlook.MAPIFolder) As ReadyState
             Dim oMessageBoxContent As New MessageBoxContent
             Dim itemCount As Integer = 0
             AssignedUnits.Tools.TraceHelp.DebutTrace("PreTest", "isJalralorFolderNumberItemsCorrect")
@@ -282,7 +282,7 @@ Namespace My.Component
         ''' must also still match its resource values. Any other item type found is accepted as long
         ''' as it exists.
         ''' </summary>
-        Friend Shared Function hasCorrectItemInFolder(sTagName As String, jalralorFolder As Outlook.MAPIFolder, bIsEnifolder As Boolean) As ReadyState
+        Friend Shared Function hasCorrectItemInFolder(sTagName As String, jalralorFolder As Microsoft.Office.Interop.Outlook.MAPIFolder, bIsEnifolder As Boolean) As ReadyState
             Dim oMessageBoxContent As New MessageBoxContent
             Dim oItem As Object = Nothing
             Dim bOK As Boolean = True
@@ -293,13 +293,13 @@ Namespace My.Component
                 ' content check below can set it back to True.
                 If oItem Is Nothing Then bOK = False
                 If bIsEnifolder Then
-                    If TypeOf (oItem) Is Outlook.MailItem Then
-                        bOK = isCorrectMail(CType(oItem, Outlook.MailItem))
+                    If TypeOf (oItem) Is Microsoft.Office.Interop.Outlook.MailItem Then
+                        bOK = isCorrectMail(CType(oItem, Microsoft.Office.Interop.Outlook.MailItem))
                     End If
-                    If TypeOf (oItem) Is Outlook.ContactItem Then
+                    If TypeOf (oItem) Is Microsoft.Office.Interop.Outlook.ContactItem Then
                         ' isCorrectContact is called without bCheckCategory, so categories are not
                         ' compared for items checked here.
-                        bOK = isCorrectContact(CType(oItem, Outlook.ContactItem))
+                        bOK = isCorrectContact(CType(oItem, Microsoft.Office.Interop.Outlook.ContactItem))
                     End If
                 End If
                 If Not bOK Then
@@ -333,7 +333,7 @@ Namespace My.Component
         ''' Compares a mail with the resource values keyed by the name of its first user property,
         ''' for example "&lt;name&gt;_property_subject". Any mismatch returns False.
         ''' </summary>
-        Private Shared Function isCorrectMail(oMail As Outlook.MailItem) As Boolean
+        Private Shared Function isCorrectMail(oMail As Microsoft.Office.Interop.Outlook.MailItem) As Boolean
             Dim countAttachment As Integer
             Dim userName As String = ""
             Dim newName As String = ""
@@ -412,7 +412,7 @@ Namespace My.Component
         ''' is open when a contact folder is expected. The user can switch folders, so the result is
         ''' a wait.
         ''' </summary>
-        Friend Shared Function hasCorrectExplorer(jalralorExplorer As Outlook.Explorer, eStateType As Outlook.OlItemType) As ReadyState
+        Friend Shared Function hasCorrectExplorer(jalralorExplorer As Microsoft.Office.Interop.Outlook.Explorer, eStateType As Microsoft.Office.Interop.Outlook.OlItemType) As ReadyState
             Dim oMessageBoxContent As New MessageBoxContent
             AssignedUnits.Tools.TraceHelp.DebutTrace("PreTest", "hasCorrectExplorer")
             Try
@@ -475,6 +475,40 @@ Namespace My.Component
         End Function
 
         ''' <summary>
+        ''' Checks the texts of the mail's body: a message whose body holds no text is not ready
+        ''' to be tested, so the exercise restarts, as for a missing item.
+        ''' </summary>
+        Friend Shared Function textCorrectInMail(oMail As Microsoft.Office.Interop.Outlook.MailItem) As ReadyState
+            Dim oMessageBoxContent As New MessageBoxContent
+            AssignedUnits.Tools.TraceHelp.DebutTrace("PreTest", "textCorrectInMail")
+            Try
+                If oMail.Body Is Nothing OrElse oMail.Body.Trim().Length = 0 Then
+                    oMessageBoxContent = New MessageBoxContent With { _
+                                    .Message = CType(Resources.AuResources, ResourceManager).GetStringValue("General_Message_D"), _
+                                    .Title = CType(Resources.AuResources, ResourceManager).GetStringValue("MessageBox_Title_Warning"), _
+                                    .Buttons = MessageBoxButtons.OK, _
+                                    .Icon = MessageBoxIcon.Warning}
+                    Trace.TraceInformation("Retour : ShowDialogAndStartAgain")
+                    AssignedUnits.Tools.TraceHelp.FinTrace("PreTest", "textCorrectInMail")
+                    Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndStartAgain, oMessageBoxContent)
+                End If
+                Trace.TraceInformation("Retour : OK")
+                AssignedUnits.Tools.TraceHelp.FinTrace("PreTest", "textCorrectInMail")
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
+
+            Catch wae As WindowsApplicationException
+                AssignedUnits.Tools.TraceHelp.FinTrace("PreTest", "textCorrectInMail")
+                Throw
+            Catch ex As Exception
+                Dim wae As New WindowsApplicationException("Une erreur est survenue durant l'appel de la fonction Pre-test.textCorrectInMail pour la vérification des textes présents dans le corps du mail", ex)
+                Trace.TraceError("Error : " & wae.ToString)
+                AssignedUnits.Tools.TraceHelp.FinTrace("PreTest", "textCorrectInMail")
+                wae.ErrorNumber = enuExceptionNumber.PreTest_textCorrectInMail_Error
+                Throw wae
+            End Try
+        End Function
+
+        ''' <summary>
         ''' Passes only if at least one mail in the exercise Inbox still has an attachment. Non-mail
         ''' items are skipped. A missing folder counts the same as finding no attachment.
         ''' </summary>
@@ -482,15 +516,15 @@ Namespace My.Component
             Dim hasAttachment As Boolean
             Dim oMessageBoxContent As New MessageBoxContent
             hasAttachment = False
-            Dim oMailFolder As Outlook.MAPIFolder = Nothing
+            Dim oMailFolder As Microsoft.Office.Interop.Outlook.MAPIFolder = Nothing
             AssignedUnits.Tools.TraceHelp.DebutTrace("PreTest", "hasStillAttachments")
             Try
 
-                oMailFolder = jalralorManager.getJalralorExerciseFolder(Outlook.OlDefaultFolders.olFolderInbox)
+                oMailFolder = jalralorManager.getJalralorExerciseFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderInbox)
                 If Not oMailFolder Is Nothing Then
                     For Each item As Object In oMailFolder.Items
-                        If TypeOf (item) Is Outlook.MailItem Then
-                            With DirectCast(item, Outlook.MailItem)
+                        If TypeOf (item) Is Microsoft.Office.Interop.Outlook.MailItem Then
+                            With DirectCast(item, Microsoft.Office.Interop.Outlook.MailItem)
                                 If .Attachments.Count > 0 Then
                                     hasAttachment = True
                                     ' The first match is enough, so scanning stops here.
@@ -529,7 +563,7 @@ Namespace My.Component
         ''' The folder's current view must have both the expected name and the expected view type.
         ''' All three failures use the same message and force a restart.
         ''' </summary>
-        Friend Shared Function isCurrentViewActive(nameView As String, viewType As Outlook.OlViewType, folder As Outlook.MAPIFolder) As ReadyState
+        Friend Shared Function isCurrentViewActive(nameView As String, viewType As Microsoft.Office.Interop.Outlook.OlViewType, folder As Microsoft.Office.Interop.Outlook.MAPIFolder) As ReadyState
             Dim oMessageBoxContent As New MessageBoxContent
             AssignedUnits.Tools.TraceHelp.DebutTrace("PreTest", "isCurrentViewActive")
             Try
@@ -659,7 +693,7 @@ Namespace My.Component
         ''' Resource keys are prefixed with the name of the contact's first user property, as in
         ''' isCorrectMail.
         ''' </summary>
-        Friend Shared Function isCorrectContact(oContact As Outlook.ContactItem, Optional bCheckCategory As Boolean = False) As Boolean
+        Friend Shared Function isCorrectContact(oContact As Microsoft.Office.Interop.Outlook.ContactItem, Optional bCheckCategory As Boolean = False) As Boolean
             Dim contactName As String = ""
             Dim category As String = ""
             AssignedUnits.Tools.TraceHelp.DebutTrace("PreTest", "isCorrectContact")
@@ -722,7 +756,7 @@ Namespace My.Component
         ''' equals either form returned by getUserContactName or getUserContactResolveName, ignoring
         ''' letter case.
         ''' </summary>
-        Friend Shared Function hasStillContactInAppointment(appointment As Outlook.AppointmentItem, contactName As String) As ReadyState
+        Friend Shared Function hasStillContactInAppointment(appointment As Microsoft.Office.Interop.Outlook.AppointmentItem, contactName As String) As ReadyState
             Dim oMessageBoxContent As New MessageBoxContent
             Dim hasContact As Boolean = False
             AssignedUnits.Tools.TraceHelp.DebutTrace("PreTest", "hasStillContactInAppointment")
@@ -766,7 +800,7 @@ Namespace My.Component
         ''' The caller looks up the rule. Nothing means the exercise rule was deleted or renamed, so
         ''' the exercise restarts.
         ''' </summary>
-        Friend Shared Function hasRule(oRule As Outlook.Rule) As ReadyState
+        Friend Shared Function hasRule(oRule As Microsoft.Office.Interop.Outlook.Rule) As ReadyState
             Dim oMessageBoxContent As New MessageBoxContent
             AssignedUnits.Tools.TraceHelp.DebutTrace("PreTest", "hasRule")
             Try
@@ -799,7 +833,7 @@ Namespace My.Component
         ''' stored in that folder, and the two sent IDs must resolve to items in the default Sent
         ''' Items folder.
         ''' </summary>
-        Friend Shared Function is410Correctelements(idMail1 As String, idMail2 As String, idMailSent1 As String, idMailSent2 As String, jalralorFolder As Outlook.MAPIFolder) As ReadyState
+        Friend Shared Function is410Correctelements(idMail1 As String, idMail2 As String, idMailSent1 As String, idMailSent2 As String, jalralorFolder As Microsoft.Office.Interop.Outlook.MAPIFolder) As ReadyState
             Dim oMessageBoxContent As New MessageBoxContent
             AssignedUnits.Tools.TraceHelp.DebutTrace("PreTest", "is410Correctelements")
             Try
@@ -855,14 +889,14 @@ Namespace My.Component
         ''' GetItemFromID or CType throw. Such an ID is not reported as False here; the caller's
         ''' catch wraps the exception instead.
         ''' </summary>
-        Private Shared Function is410MailCorrect(idmail As String, folder As Outlook.MAPIFolder) As Boolean
-            Dim oMail As Outlook.MailItem = CType(ApplicationManager.Application.GetNamespace("MAPI").GetItemFromID(idmail), Outlook.MailItem)
+        Private Shared Function is410MailCorrect(idmail As String, folder As Microsoft.Office.Interop.Outlook.MAPIFolder) As Boolean
+            Dim oMail As Microsoft.Office.Interop.Outlook.MailItem = CType(ApplicationManager.Application.GetNamespace("MAPI").GetItemFromID(idmail), Microsoft.Office.Interop.Outlook.MailItem)
             If Not oMail Is Nothing Then
                 ' A parent that is not a folder is treated as a wrong location.
-                If TypeOf (oMail.Parent) Is Outlook.MAPIFolder Then
+                If TypeOf (oMail.Parent) Is Microsoft.Office.Interop.Outlook.MAPIFolder Then
                     ' Folders are compared by FolderPath, ignoring letter case. A mail moved to
                     ' any other folder fails the check.
-                    If DirectCast(oMail.Parent, Outlook.MAPIFolder).FolderPath.ToLower() <> folder.FolderPath.ToLower() Then
+                    If DirectCast(oMail.Parent, Microsoft.Office.Interop.Outlook.MAPIFolder).FolderPath.ToLower() <> folder.FolderPath.ToLower() Then
                         Return False
                     End If
                 Else
@@ -875,12 +909,12 @@ Namespace My.Component
         End Function
 
         Private Shared Function is410MailSentCorrect(idmail As String) As Boolean
-            Dim oMail As Outlook.MailItem = CType(ApplicationManager.Application.GetNamespace("MAPI").GetItemFromID(idmail), Outlook.MailItem)
+            Dim oMail As Microsoft.Office.Interop.Outlook.MailItem = CType(ApplicationManager.Application.GetNamespace("MAPI").GetItemFromID(idmail), Microsoft.Office.Interop.Outlook.MailItem)
             If Not oMail Is Nothing Then
-                If TypeOf (oMail.Parent) Is Outlook.MAPIFolder Then
+                If TypeOf (oMail.Parent) Is Microsoft.Office.Interop.Outlook.MAPIFolder Then
                     ' The expected location is always the profile's default Sent Items folder, not
                     ' a folder inside the exercise.
-                    If DirectCast(oMail.Parent, Outlook.MAPIFolder).FolderPath.ToLower() <> ApplicationManager.Application.GetNamespace("MAPI").GetDefaultFolder(Outlook.OlDefaultFolders.olFolderSentMail).FolderPath.ToLower() Then
+                    If DirectCast(oMail.Parent, Microsoft.Office.Interop.Outlook.MAPIFolder).FolderPath.ToLower() <> ApplicationManager.Application.GetNamespace("MAPI").GetDefaultFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderSentMail).FolderPath.ToLower() Then
                         Return False
                     End If
                 Else

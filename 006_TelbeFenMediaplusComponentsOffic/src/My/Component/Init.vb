@@ -238,7 +238,7 @@ Namespace My.Component
 
                         ' Releases the wrapper so Word is not held by this reference; doc must not
                         ' be used after this line.
-                        System.Runtime.InteropServices.Marshal.FinalReleaseComObject(doc)
+                        If System.Runtime.InteropServices.Marshal.IsComObject(doc) Then System.Runtime.InteropServices.Marshal.FinalReleaseComObject(doc)
 
                         ' ActiveWindow, View and Zoom each created a COM wrapper that is not
                         ' released explicitly; the collect and finalizer wait is done twice so

@@ -132,7 +132,7 @@ Friend NotInheritable Class PreInit
     ''' <param name="resources">Resource manager.</param>
     ''' <returns>ReadyState.</returns>
     ''' <remarks>S'il est en cours d'exécution, certains paramétrages peuvent être impossibles à réaliser.</remarks>
-    Friend Shared Function IsApplicationStarted(ByVal resources As ResourceManager) As AssignedUnit.ReadyState
+    Friend Shared Function IsApplicationStarted(ByVal resources As V1.ResourceManager) As AssignedUnit.ReadyState
         Dim messageShow As MessageBoxContent = Nothing
 
         ' Debut du Trace
@@ -209,7 +209,7 @@ Friend NotInheritable Class PreInit
     ''' </summary>
     ''' <param name="processName">Word mutex process name</param>
     ''' <param name="resources">Resource manager</param>
-    Friend Shared Sub CommonTasks(ByVal processName As String, ByVal resources As ResourceManager, Optional ByRef App101Manager As AU101 = Nothing)
+    Friend Shared Function CommonTasks(ByVal processName As String, ByVal resources As V1.ResourceManager, Optional ByRef App101Manager As AU101 = Nothing) As AssignedUnit.ReadyState
         TraceHelp.DebutTrace("PreInit", "CommonTasks")
 
         Try
@@ -282,14 +282,15 @@ Friend NotInheritable Class PreInit
 
         ' Fin du Trace
         TraceHelp.FinTrace("PreInit", "CommonTasks")
-    End Sub
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
+    End Function
 
     ''' <summary>
     ''' Stockage des paramètres utilisateur de Word
     ''' </summary>
     ''' <remarks>Les paramètres concernés sont utilisés plus loin pour libérer ou mettre en place des paramètres avant/après chaque tâche</remarks>
     ''' <returns>Paramètres utilisateur</returns>
-    Friend Shared Function SaveUserParameters(ByVal resources As ResourceManager) As UserParameters
+    Friend Shared Function SaveUserParameters(ByVal resources As V1.ResourceManager) As UserParameters
         Dim userParams As New UserParameters
         Dim regKey As RegistryKey = Nothing
 
@@ -300,14 +301,14 @@ Friend NotInheritable Class PreInit
         ' and is wrapped with the SaveUserParameters error number.
         Try
             ' Default file path
-            userParams.InitialDefaultFilePath = ApplicationManager.Application.Options.DefaultFilePath(Microsoft.Office.Interop.Word.WdDefaultFilePath.wdUserTemplatesPath)
+            userParams.InitialDefaultFilePath = ApplicationManager.Application.Options.DefaultFilePath(Microsoft.Office.Interop.Word.WdDefaultFilePath.wdDocumentsPath)
             ' Reinit properties affected by test switches (HKEY_CURRENT_USER/Software/Microsoft/Word/Options)
             userParams.UserAddress = ApplicationManager.Application.UserAddress
             userParams.UserName = ApplicationManager.Application.UserName
             userParams.UserInitials = ApplicationManager.Application.UserInitials
             ' Opened writable because SQLSecurityCheck is written below; if the key is missing,
             ' SqlSecurity keeps its UserParameters default and nothing is written.
-            regKey = Registry.CurrentUser.OpenSubKey(resources.GetStringValue("var_registryPath_Word_Options"), True)
+            regKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(resources.GetStringValue("var_registryPath_Word_Options"), True)
             ' Protection SQL
             If Not regKey Is Nothing Then
                 ' "-1" records that SQLSecurityCheck was absent, which cannot be told apart from a
@@ -403,7 +404,7 @@ Friend NotInheritable Class PreInit
     ''' </summary>
     ''' <param name="resources">Objet contenant l'ensemble des variables du plugin - Permet de lire dans la langue du système</param>
     ''' <remarks>Si non, Quit AU avec message d'arret du script</remarks>
-    Friend Shared Function IsValidApplication(ByVal resources As ResourceManager) As AssignedUnit.ReadyState
+    Friend Shared Function IsValidApplication(ByVal resources As V1.ResourceManager) As AssignedUnit.ReadyState
         Dim wordType As Type
         Dim messageShow As New MessageBoxContent
         Dim regKey As RegistryKey = Nothing
@@ -414,7 +415,7 @@ Friend NotInheritable Class PreInit
 
         Try
             ' Recherche de la présence de l'application
-            wordType = Type.GetTypeFromProgID("Word.Application.16")
+            wordType = ComRegistry.ClassRegistry.GetTypeFromProgID("Word.Application.16")
             If wordType Is Nothing Then
                 messageShow = New MessageBoxContent
                 messageShow.Message = resources.GetStringValue("General_Message_E") ' Message comme quoi l'application n'existe pas 
@@ -428,7 +429,7 @@ Friend NotInheritable Class PreInit
             Else
                 ' Recherche de l'existance de la clef de registre nécessaire au bon fonctionnement de la macro
                 ' La clef de Word qui détermine le fait qu'il est lancé pour la première fois
-                regKey = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\16.0\Word")
+                regKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\16.0\Word")
                 ' The Word key under HKEY_CURRENT_USER must exist for this user before any task
                 ' runs.
                 If regKey Is Nothing Then
@@ -445,7 +446,7 @@ Friend NotInheritable Class PreInit
                     ' The first key is closed before the second is opened; only the success path
                     ' closes regKey2.
                     regKey.Close()
-                    regKey2 = Registry.CurrentUser.OpenSubKey(resources.GetStringValue("var_registryPath_UserInfo"))
+                    regKey2 = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(resources.GetStringValue("var_registryPath_UserInfo"))
                     ' A missing UserInfo key and a missing UserName value give the same
                     ' General_Message_H as a missing Word key.
                     If regKey2 Is Nothing OrElse regKey2.GetValue("UserName") Is Nothing Then
@@ -531,7 +532,7 @@ Friend NotInheritable Class PreInit
     ''' <param name="sPathResource">Chemin de la ressource à tester</param>
     ''' <param name="resources">Resources du plugin - Permet de lire dans la langue du système</param>
     ''' <returns>ReadyState => niveau d'erreur à renvoyer</returns>
-    Friend Shared Function IsHtmlFileExist(ByVal sPathResource As String, ByVal resources As ResourceManager) As AssignedUnit.ReadyState
+    Friend Shared Function IsHtmlFileExist(ByVal sPathResource As String, ByVal resources As V1.ResourceManager) As AssignedUnit.ReadyState
         Dim oMsg As New MessageBoxContent
 
         ' Début du Trace
@@ -587,7 +588,7 @@ Friend NotInheritable Class PreInit
     Private Shared Sub SaveRegKey()
         Dim regkey As RegistryKey = Nothing
 
-        regkey = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\16.0\Common\Toolbars")
+        regkey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\16.0\Common\Toolbars")
         If Not regkey Is Nothing Then
             ' When ScreenTipScheme is absent, DisplayToolTips keeps its UserParameters default.
             If Not regkey.GetValue("ScreenTipScheme") Is Nothing Then
@@ -596,7 +597,7 @@ Friend NotInheritable Class PreInit
             regkey.Close()
         End If
 
-        regkey = Registry.CurrentUser.OpenSubKey("SOFTWARE\Microsoft\Office\16.0\Word\Options")
+        regkey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("SOFTWARE\Microsoft\Office\16.0\Word\Options")
         If Not regkey Is Nothing Then
             'Case where the value was alredy set by a user
             If Not regkey.GetValue("DisableBootToOfficeStart") Is Nothing Then
@@ -615,7 +616,7 @@ Friend NotInheritable Class PreInit
     Private Shared Sub ModifyRegKey()
         Dim regkey As RegistryKey = Nothing
 
-        regkey = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\16.0\Common\Toolbars", True)
+        regkey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\16.0\Common\Toolbars", True)
         If Not regkey Is Nothing Then
             ' ScreenTipScheme is only overwritten when it already exists, matching SaveRegKey,
             ' which only records it when present, so every changed value has a saved original.
@@ -625,7 +626,7 @@ Friend NotInheritable Class PreInit
             regkey.Close()
         End If
 
-        regkey = Registry.CurrentUser.OpenSubKey("SOFTWARE\Microsoft\Office\16.0\Word\Options", True)
+        regkey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("SOFTWARE\Microsoft\Office\16.0\Word\Options", True)
         If Not regkey Is Nothing Then
             ' Written even when absent; SaveRegKey recorded "0" for that case. The path differs in
             ' case from the one above, which is harmless because registry key names are

@@ -29,7 +29,7 @@ Friend NotInheritable Class PreTest
     ''' <param name="resources"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Friend Shared Function hasAppWord(resources As ResourceManager) As AssignedUnit.ReadyState
+    Friend Shared Function hasAppWord(resources As V1.ResourceManager) As AssignedUnit.ReadyState
         Dim readyState As AssignedUnit.ReadyState
 
         Dim messageBoxContent As MessageBoxContent = Nothing
@@ -104,7 +104,7 @@ Friend NotInheritable Class PreTest
     ''' <param name="is101AU">Boolean sur la res est 101AU</param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Friend Shared Function CommonTasks(resources As ResourceManager, Optional is101AU As Boolean = False) As AssignedUnit.ReadyState
+    Friend Shared Function CommonTasks(resources As V1.ResourceManager, Optional is101AU As Boolean = False) As AssignedUnit.ReadyState
         Dim readyState As AssignedUnit.ReadyState
         Dim applicationState As ApplicationManager.EnuApplicationSate
 
@@ -264,7 +264,7 @@ case_EnuApplicationSate_Ok:
     ''' <param name="document"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Friend Shared Function IsDocumentActive(resources As ResourceManager, document As Document) As AssignedUnit.ReadyState
+    Friend Shared Function IsDocumentActive(resources As V1.ResourceManager, document As Document) As AssignedUnit.ReadyState
         Dim readyState As AssignedUnit.ReadyState
         Dim messageBoxContent As New MessageBoxContent()
 
@@ -320,7 +320,7 @@ case_EnuApplicationSate_Ok:
     ''' <param name="bookmarks">names bookmarks</param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Friend Shared Function BookmarkExists(resources As ResourceManager, document As Document, bookmarks As String()) As AssignedUnit.ReadyState
+    Friend Shared Function BookmarkExists(resources As V1.ResourceManager, document As Document, ParamArray bookmarks As String()) As AssignedUnit.ReadyState
         Dim readyState As AssignedUnit.ReadyState
         Dim messageBoxContent As New MessageBoxContent()
         Dim arrayListBookmark As New List(Of String)
@@ -385,7 +385,7 @@ case_EnuApplicationSate_Ok:
     ''' <param name="listChar"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Friend Shared Function BookmarkTextOK(resources As ResourceManager, bookmark As Bookmark, textBookmark As String, Optional listChar As List(Of Char) = Nothing) As AssignedUnit.ReadyState
+    Friend Shared Function BookmarkTextOK(resources As V1.ResourceManager, bookmark As Bookmark, textBookmark As String, Optional listChar As List(Of Char) = Nothing) As AssignedUnit.ReadyState
         Dim readyState As AssignedUnit.ReadyState
         Dim messageBoxContent As New MessageBoxContent()
         Dim bookmarkText As String = String.Empty
@@ -473,7 +473,7 @@ textBookmarkOk:
     ''' <param name="minLenght"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Friend Shared Function BookmarkLenght(resources As ResourceManager, bookmark As Bookmark, minLenght As Integer) As AssignedUnit.ReadyState
+    Friend Shared Function BookmarkLenght(resources As V1.ResourceManager, bookmark As Bookmark, minLenght As Integer) As AssignedUnit.ReadyState
         Dim readyState As AssignedUnit.ReadyState
         Dim messageBoxContent As New MessageBoxContent()
 
@@ -529,7 +529,7 @@ textBookmarkOk:
     ''' <param name="nameBookmark"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Friend Shared Function BookmarkInOnlyOneParagraph(resources As ResourceManager, document As Document, numParagraph As Integer, nameBookmark As [String]) As AssignedUnit.ReadyState
+    Friend Shared Function BookmarkInOnlyOneParagraph(resources As V1.ResourceManager, document As Document, numParagraph As Integer, nameBookmark As [String]) As AssignedUnit.ReadyState
         Dim readyState As AssignedUnit.ReadyState
         Dim messageBoxContent As New MessageBoxContent()
 
@@ -587,7 +587,7 @@ textBookmarkOk:
 
 #Region "IsNumberparagraphOK"
 
-    Friend Shared Function IsNumberparagraphOK(resources As ResourceManager, document As Document, documentManager As DocumentManager) As AssignedUnit.ReadyState
+    Friend Shared Function IsNumberparagraphOK(resources As V1.ResourceManager, document As Document, documentManager As DocumentManager) As AssignedUnit.ReadyState
         Dim readyState As AssignedUnit.ReadyState
         Dim messageBoxContent As New MessageBoxContent()
 
@@ -640,7 +640,7 @@ textBookmarkOk:
     ''' <param name="themeCompare">valeur positioné du theme dans word</param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Friend Shared Function isCorrectTheme(resources As ResourceManager, themeInit As Array, themeCompare As office.OfficeTheme) As AssignedUnit.ReadyState
+    Friend Shared Function isCorrectTheme(resources As V1.ResourceManager, themeInit As Array, themeCompare As Microsoft.Office.Core.OfficeTheme) As AssignedUnit.ReadyState
         Dim readyState As AssignedUnit.ReadyState
         Dim officeTheme As New TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.Tools.OfficeTheme()
         Dim messageBoxContent As New MessageBoxContent()
@@ -701,7 +701,7 @@ textBookmarkOk:
     ''' <param name="countCell"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Friend Shared Function structureTableOk(resources As ResourceManager, document As Document, countTable As Integer, indexTable As Integer, countColumn As Integer, countRow As Integer, countCell As Integer) As AssignedUnit.ReadyState
+    Friend Shared Function structureTableOk(resources As V1.ResourceManager, document As Document, countTable As Integer, indexTable As Integer, countColumn As Integer, countRow As Integer, countCell As Integer) As AssignedUnit.ReadyState
         Dim readyState As AssignedUnit.ReadyState
         Dim messageBoxContent As New V1.Forms.MessageBoxContent()
         'CRÉATION D'AU         - STUCTURE TABLEAU
@@ -784,7 +784,7 @@ textBookmarkOk:
     ''' <param name="sort"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Friend Shared Function valuesTableOk(resources As ResourceManager, initialValues As List(Of String), finalValues As List(Of String), sort As Boolean) As AssignedUnit.ReadyState
+    Friend Shared Function valuesTableOk(resources As V1.ResourceManager, initialValues As List(Of String), finalValues As List(Of String), Optional sort As Boolean = False) As AssignedUnit.ReadyState
         Dim readyState As AssignedUnit.ReadyState
         Dim messageBoxContent As New MessageBoxContent()
         Dim common As New TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.Tools.Common()
@@ -832,6 +832,51 @@ textBookmarkOk:
 
 #End Region
 
+#Region "hasShapesOk"
+
+    ''' <summary>
+    ''' Vérifie que les formes du fichier d'exercice sont toujours dans le document : un document
+    ''' sans forme a été modifié hors de l'exercice, l'unité doit être recommencée.
+    ''' </summary>
+    Friend Shared Function hasShapesOk(resources As V1.ResourceManager, document As Document) As AssignedUnit.ReadyState
+        Dim readyState As AssignedUnit.ReadyState
+        Dim messageBoxContent As New MessageBoxContent()
+
+        TraceHelp.DebutTrace("PreTest", "hasShapesOk")
+
+        Try
+            If document.Shapes.Count = 0 Then
+                messageBoxContent.Message = resources.GetStringValue("General_Message_D")
+                messageBoxContent.Title = resources.GetStringValue("MessageBox_Title_Warning")
+                messageBoxContent.Buttons = MessageBoxButtons.OK
+                messageBoxContent.Icon = MessageBoxIcon.Warning
+
+                TraceHelp.FinTrace("PreTest", "hasShapesOk", "ShowDialogAndStartAgain")
+                readyState = New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, messageBoxContent)
+                Exit Try
+            End If
+
+            TraceHelp.FinTrace("PreTest", "hasShapesOk", "Ok")
+            readyState = New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
+
+        Catch ex As WindowsApplicationException
+            TraceHelp.FinTrace("PreTest", "hasShapesOk")
+            Throw
+
+        Catch ex As Exception
+            Dim exception As New WindowsApplicationException("Une erreur est survenue durant l'appel de hasShapesOk du pré-test d'une AU", ex)
+            exception.ErrorNumber = CInt(enuExceptionNumber.PreTest_hasShapesOk_Error)
+            Trace.TraceError("Error : " & exception.ToString())
+            TraceHelp.FinTrace("PreTest", "hasShapesOk")
+            Throw exception
+
+        End Try
+
+        Return readyState
+    End Function
+
+#End Region
+
 #Region "hasTemplate"
 
     ''' <summary>
@@ -842,7 +887,7 @@ textBookmarkOk:
     ''' <param name="resources"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Friend Shared Function hasTemplate(templatePath As String, sTemplateFile As String, resources As ResourceManager) As AssignedUnit.ReadyState
+    Friend Shared Function hasTemplate(templatePath As String, sTemplateFile As String, resources As V1.ResourceManager) As AssignedUnit.ReadyState
         Dim readyState As AssignedUnit.ReadyState
         Dim messageBoxContent As MessageBoxContent = Nothing
 
@@ -901,7 +946,7 @@ textBookmarkOk:
     ''' <param name="resources"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Friend Shared Function hasDocument(documentPath As String, documentFile As String, resources As ResourceManager) As AssignedUnit.ReadyState
+    Friend Shared Function hasDocument(documentPath As String, documentFile As String, resources As V1.ResourceManager) As AssignedUnit.ReadyState
         Dim readyState As AssignedUnit.ReadyState
         Dim messageBoxContent As MessageBoxContent = Nothing
 
@@ -956,7 +1001,7 @@ textBookmarkOk:
     ''' <param name="countSection">number section</param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Friend Shared Function CountSectionOk(resources As ResourceManager, document As Document, countSection As Integer) As AssignedUnit.ReadyState
+    Friend Shared Function CountSectionOk(resources As V1.ResourceManager, document As Document, countSection As Integer) As AssignedUnit.ReadyState
         Dim readyState As AssignedUnit.ReadyState
         Dim messageBoxContent As New MessageBoxContent()
 
@@ -1008,7 +1053,7 @@ textBookmarkOk:
     ''' <param name="document"> document</param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Friend Shared Function CountTableOfContents(resources As ResourceManager, document As Document) As AssignedUnit.ReadyState
+    Friend Shared Function CountTableOfContents(resources As V1.ResourceManager, document As Document) As AssignedUnit.ReadyState
         Dim readyState As AssignedUnit.ReadyState
         Dim messageBoxContent As New MessageBoxContent()
         'CRÉATION D'AU         - NOMBRE DE SEMMAIRE
@@ -1059,7 +1104,7 @@ textBookmarkOk:
     ''' <param name="document"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Friend Shared Function isMergedDocument(resources As ResourceManager, document As Document) As AssignedUnit.ReadyState
+    Friend Shared Function isMergedDocument(resources As V1.ResourceManager, document As Document) As AssignedUnit.ReadyState
         Dim readyState As AssignedUnit.ReadyState
         Dim messageBoxContent As New MessageBoxContent()
 
@@ -1104,7 +1149,7 @@ textBookmarkOk:
 
 #Region "ViewIncorrect"
 
-    Friend Shared Function ViewIncorrect(resources As ResourceManager) As AssignedUnit.ReadyState
+    Friend Shared Function ViewIncorrect(resources As V1.ResourceManager) As AssignedUnit.ReadyState
         Dim readyState As AssignedUnit.ReadyState
         Dim messageBoxContent As New MessageBoxContent()
 

@@ -229,7 +229,7 @@ Namespace My.Component
 
 #Region "CloseWorkingFile"
 
-        Friend Shared Sub CloseWorkingFile(ByVal resources As Client.Plugin.Base.V1.ResourceManager, ByVal iNbFile As Integer)
+        Friend Shared Sub CloseWorkingFile(ByVal resources As Client.Plugin.Base.V1.ResourceManager, Optional ByVal iNbFile As Integer = 1)
             Dim oDoc As Microsoft.Office.Interop.Word.Document = Nothing
             TraceHelp.DebutTrace("TestComplete", "CloseWorkingFile")
             Try
@@ -273,6 +273,70 @@ Namespace My.Component
 
             TraceHelp.FinTrace("TestComplete", "CloseWorkingFile")
 
+        End Sub
+#End Region
+
+#Region "CloseNewFiles"
+
+        ''' <summary>
+        ''' Ferme sans enregistrer les nouveaux documents jamais enregistrés (chemin vide) et non
+        ''' modifiés, ceux que Word ouvre de lui-même, pour qu'aucune demande d'enregistrement n'apparaisse.
+        ''' </summary>
+        Friend Shared Sub CloseNewFiles()
+            TraceHelp.DebutTrace("TestComplete", "CloseNewFiles")
+            Try
+                For Each oDoc As Microsoft.Office.Interop.Word.Document In ApplicationManager.Application.Documents
+                    If oDoc.Path = String.Empty And oDoc.Saved = True Then
+                        oDoc.Close(False)
+                    End If
+                Next
+
+            Catch ex As TelbeFen.Common.Exceptions.WindowsApplicationException
+                TraceHelp.FinTrace("TestComplete", "CloseNewFiles")
+                Throw
+
+            Catch ex As Exception
+                Dim oEx = New WindowsApplicationException("Une erreur est survenue durant la fermeture des nouveaux documents", ex)
+                Trace.TraceError("Error : " & oEx.ToString)
+                oEx.ErrorNumber = enuExceptionNumber.TestComplete_CloseNewFiles_Error
+                TraceHelp.FinTrace("TestComplete", "CloseNewFiles")
+                Throw oEx
+            End Try
+
+            TraceHelp.FinTrace("TestComplete", "CloseNewFiles")
+        End Sub
+#End Region
+
+#Region "CloseAllFilesWithName"
+
+        ''' <summary>
+        ''' Ferme sans enregistrer tout document ouvert dont le nom, sans son extension, est celui de
+        ''' nameFile sans son extension (casse ignorée).
+        ''' </summary>
+        Friend Shared Sub CloseAllFilesWithName(ByVal nameFile As String)
+            TraceHelp.DebutTrace("TestComplete", "CloseAllFilesWithName")
+            Try
+                Dim fileName As String = System.IO.Path.GetFileNameWithoutExtension(nameFile).ToLower
+                ' Du dernier au premier : fermer un document décale les index de ceux qui le suivent.
+                For i As Integer = ApplicationManager.Application.Documents.Count To 1 Step -1
+                    If System.IO.Path.GetFileNameWithoutExtension(ApplicationManager.Application.Documents(i).Name).ToLower = fileName Then
+                        ApplicationManager.Application.Documents(i).Close(False)
+                    End If
+                Next
+
+            Catch ex As TelbeFen.Common.Exceptions.WindowsApplicationException
+                TraceHelp.FinTrace("TestComplete", "CloseAllFilesWithName")
+                Throw
+
+            Catch ex As Exception
+                Dim oEx = New WindowsApplicationException("Une erreur est survenue durant la fermeture des documents de ce nom", ex)
+                Trace.TraceError("Error : " & oEx.ToString)
+                oEx.ErrorNumber = enuExceptionNumber.TestComplete_CloseAllFilesWithName_Error
+                TraceHelp.FinTrace("TestComplete", "CloseAllFilesWithName")
+                Throw oEx
+            End Try
+
+            TraceHelp.FinTrace("TestComplete", "CloseAllFilesWithName")
         End Sub
 #End Region
 

@@ -99,8 +99,8 @@ Public Class Manager
             With msgboxContent
                 .Buttons = System.Windows.Forms.MessageBoxButtons.OK
                 .Icon = Windows.Forms.MessageBoxIcon.Warning
-                .Message = My.Component.Resources.AuResources.GetStringValue("General_Message_AL")
-                .Title = My.Component.Resources.AuResources.GetStringValue("MessageBox_Title_Warning")
+                .Message = AssignedUnits.My.Component.Resources.AuResources.GetStringValue("General_Message_AL")
+                .Title = AssignedUnits.My.Component.Resources.AuResources.GetStringValue("MessageBox_Title_Warning")
             End With
 
             Return False

@@ -90,7 +90,7 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2016.Word
             ' Base disposal runs first, then the shared application manager is disposed.
             MyBase.Dispose(disposing)
 
-            My.Component.ApplicationManager.Dispose()
+            AssignedUnits.My.Component.ApplicationManager.Dispose()
         End Sub
 
         '''<summary>
@@ -174,10 +174,10 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2016.Word
                 ' IsBusy blocks the quit and fills msgboxContent with a warning. Ok restores the
                 ' saved view and zoom, then allows the quit. Any other state allows the quit with
                 ' no restore.
-                Select Case (My.Component.ApplicationManager.IsApplicationAlive())
+                Select Case (AssignedUnits.My.Component.ApplicationManager.IsApplicationAlive())
 
 
-                    Case (My.Component.ApplicationManager.EnuApplicationSate.IsBusy)
+                    Case (AssignedUnits.My.Component.ApplicationManager.EnuApplicationSate.IsBusy)
 
                         'La valeur peut être == 1 OU > 1 car ici la problématique c'est de savoir s'il y a au moins une appli d'ouverte
 
@@ -200,21 +200,21 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2016.Word
                         Return False
 
 
-                    Case (My.Component.ApplicationManager.EnuApplicationSate.Ok)
+                    Case (AssignedUnits.My.Component.ApplicationManager.EnuApplicationSate.Ok)
 
 
                         ' The restore runs unless both the saved view and the saved zoom are -1;
                         ' one saved value is enough to open the helper document.
-                        If Not (My.Component.ApplicationManager.currentView = -1) Or Not (My.Component.ApplicationManager.currentZoomPercent = -1) Then
+                        If Not (AssignedUnits.My.Component.ApplicationManager.currentView = -1) Or Not (AssignedUnits.My.Component.ApplicationManager.currentZoomPercent = -1) Then
 
-                            If (Not (My.Component.ApplicationManager.getActiveDocument() Is Nothing)) Then
+                            If (Not (AssignedUnits.My.Component.ApplicationManager.getActiveDocument() Is Nothing)) Then
 
                                 ' An active document with an empty Path has no file behind it, so
                                 ' the view is applied to the helper document opened below rather
                                 ' than to that document.
-                                If (CType(My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Word.Application).ActiveDocument.Path = "") Then
-                                    Dim tmp = CType(My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Word.Application).ActiveDocument
-                                    Dim documents = CType(My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Word.Application).Documents
+                                If (CType(AssignedUnits.My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Word.Application).ActiveDocument.Path = "") Then
+                                    Dim tmp = CType(AssignedUnits.My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Word.Application).ActiveDocument
+                                    Dim documents = CType(AssignedUnits.My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Word.Application).Documents
                                     ' The helper document is read from SourceFilePath. If it
                                     ' cannot be opened, Open throws and the catch below wraps the
                                     ' error with Manager_BeforeQuit_Error.
@@ -257,9 +257,9 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2016.Word
                                     ' The view type is set first, and the zoom check reads back
                                     ' the type Word now reports, so the zoom is skipped whenever
                                     ' the resulting view is reading view.
-                                    doc.ActiveWindow.View.Type = CType(My.Component.ApplicationManager.currentView, Microsoft.Office.Interop.Word.WdViewType)
+                                    doc.ActiveWindow.View.Type = CType(AssignedUnits.My.Component.ApplicationManager.currentView, Microsoft.Office.Interop.Word.WdViewType)
                                     If Not doc.ActiveWindow.View.Type = Microsoft.Office.Interop.Word.WdViewType.wdReadingView Then
-                                        doc.ActiveWindow.View.Zoom.Percentage = My.Component.ApplicationManager.currentZoomPercent
+                                        doc.ActiveWindow.View.Zoom.Percentage = AssignedUnits.My.Component.ApplicationManager.currentZoomPercent
                                     End If
                                     ' Closing without saving leaves the helper file unchanged on
                                     ' disk, so every quit opens the same file.
@@ -268,20 +268,20 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2016.Word
                                     ' zero. The two Collect and WaitForPendingFinalizers rounds
                                     ' also release wrappers freed by finalizers, so no stale
                                     ' reference keeps Word's document alive.
-                                    Marshal.FinalReleaseComObject(doc)
+                                    If Marshal.IsComObject(doc) Then Marshal.FinalReleaseComObject(doc)
                                     doc = Nothing
                                     GC.Collect()
                                     GC.WaitForPendingFinalizers()
                                     GC.Collect()
                                     GC.WaitForPendingFinalizers()
                                 Else
-                                    CType(My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Word.Application).ActiveDocument.ActiveWindow.View.Type = CType(My.Component.ApplicationManager.currentView, Microsoft.Office.Interop.Word.WdViewType)
-                                    If Not CType(My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Word.Application).ActiveDocument.ActiveWindow.View.Type = Microsoft.Office.Interop.Word.WdViewType.wdReadingView Then
-                                        CType(My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Word.Application).ActiveDocument.ActiveWindow.View.Zoom.Percentage = My.Component.ApplicationManager.currentZoomPercent
+                                    CType(AssignedUnits.My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Word.Application).ActiveDocument.ActiveWindow.View.Type = CType(AssignedUnits.My.Component.ApplicationManager.currentView, Microsoft.Office.Interop.Word.WdViewType)
+                                    If Not CType(AssignedUnits.My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Word.Application).ActiveDocument.ActiveWindow.View.Type = Microsoft.Office.Interop.Word.WdViewType.wdReadingView Then
+                                        CType(AssignedUnits.My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Word.Application).ActiveDocument.ActiveWindow.View.Zoom.Percentage = AssignedUnits.My.Component.ApplicationManager.currentZoomPercent
                                     End If
                                 End If
                             Else
-                                Dim documents = CType(My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Word.Application).Documents
+                                Dim documents = CType(AssignedUnits.My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Word.Application).Documents
                                 Dim fname As Object = Path.Combine(Me.Paths.SourceFilePath, "JALRALOR.docx")
                                 Dim confirmConversion As Object = System.Reflection.Missing.Value
                                 Dim [readOnly] As Object = System.Reflection.Missing.Value
@@ -317,15 +317,15 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2016.Word
                                     NoEncodingDialog,
                                     XMLTransform)
 
-                                doc.ActiveWindow.View.Type = CType(My.Component.ApplicationManager.currentView, Microsoft.Office.Interop.Word.WdViewType)
+                                doc.ActiveWindow.View.Type = CType(AssignedUnits.My.Component.ApplicationManager.currentView, Microsoft.Office.Interop.Word.WdViewType)
                                 If Not doc.ActiveWindow.View.Type = Microsoft.Office.Interop.Word.WdViewType.wdReadingView Then
                                     ' Here the zoom goes to the application's ActiveDocument,
                                     ' while the view type above was set on doc.
-                                    CType(My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Word.Application).ActiveDocument.ActiveWindow.View.Zoom.Percentage = My.Component.ApplicationManager.currentZoomPercent
+                                    CType(AssignedUnits.My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Word.Application).ActiveDocument.ActiveWindow.View.Zoom.Percentage = AssignedUnits.My.Component.ApplicationManager.currentZoomPercent
                                 End If
 
                                 doc.Close(SaveChanges:=False, OriginalFormat:=System.Reflection.Missing.Value, RouteDocument:=System.Reflection.Missing.Value)   'Don't save the document
-                                Marshal.FinalReleaseComObject(doc)
+                                If Marshal.IsComObject(doc) Then Marshal.FinalReleaseComObject(doc)
                                 GC.Collect()
                                 GC.WaitForPendingFinalizers()
                                 GC.Collect()
@@ -373,10 +373,10 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2016.Word
         Protected Overrides Sub ResumeApplicationLayout()
             ' Reprise de la redraw de l'application
             Try
-                If (Not (My.Component.ApplicationManager.Application Is Nothing)) Then
+                If (Not (AssignedUnits.My.Component.ApplicationManager.Application Is Nothing)) Then
                     ' Errors from Word are swallowed, so restoring redraw never throws; it is
                     ' skipped when no application is attached.
-                    CType(My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Word.Application).ScreenUpdating = True
+                    CType(AssignedUnits.My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Word.Application).ScreenUpdating = True
                 End If
             Catch ex As Exception
 
@@ -386,10 +386,10 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2016.Word
         Protected Overrides Sub SuspendApplicationLayout()
             ' Suspension de la redraw de l'application
             Try
-                If (Not (My.Component.ApplicationManager.Application Is Nothing)) Then
+                If (Not (AssignedUnits.My.Component.ApplicationManager.Application Is Nothing)) Then
                     ' Errors from Word are swallowed, so suspending redraw never throws; it is
                     ' skipped when no application is attached.
-                    CType(My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Word.Application).ScreenUpdating = False
+                    CType(AssignedUnits.My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Word.Application).ScreenUpdating = False
                 End If
             Catch ex As Exception
 
@@ -401,7 +401,7 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2016.Word
         ''' </summary>
         ''' <remarks></remarks>
         Protected Overrides Sub SetFocusApplication()
-            My.Component.ApplicationManager.Activate()
+            AssignedUnits.My.Component.ApplicationManager.Activate()
         End Sub
 
         Protected Overrides Sub MessageBoxOnShown(ByVal sender As Object, ByVal e As System.EventArgs)
@@ -409,7 +409,7 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2016.Word
 
             ' A message box shown over a running wait dialog closes it; MessageBoxOnClosed starts
             ' it again.
-            My.Component.ApplicationManager.CloseWaitDialog(WaitDialogManager.WaitDialogShowState.MessageBoxAU)
+            AssignedUnits.My.Component.ApplicationManager.CloseWaitDialog(WaitDialogManager.WaitDialogShowState.AfterQuitExercice)
 
         End Sub
 
@@ -424,16 +424,16 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2016.Word
             Select Case (currentMode)
 
                 Case WaitDialogManager.WaitDialogShowState.GoToNextAU
-                    My.Component.ApplicationManager.StartWaitDialog(WaitDialogManager.WaitDialogShowState.GoToNextAU, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 2000, 1000)
+                    AssignedUnits.My.Component.ApplicationManager.StartWaitDialog(WaitDialogManager.WaitDialogShowState.GoToNextAU, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 2000, 1000)
 
                 Case WaitDialogManager.WaitDialogShowState.TestCurrentAU
-                    My.Component.ApplicationManager.StartWaitDialog(WaitDialogManager.WaitDialogShowState.TestCurrentAU, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 0, 1000)
+                    AssignedUnits.My.Component.ApplicationManager.StartWaitDialog(WaitDialogManager.WaitDialogShowState.TestCurrentAU, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 0, 1000)
 
                 Case WaitDialogManager.WaitDialogShowState.TestCompleteCurrentAU
-                    My.Component.ApplicationManager.StartWaitDialog(WaitDialogManager.WaitDialogShowState.TestCompleteCurrentAU, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 0, 1000)
+                    AssignedUnits.My.Component.ApplicationManager.StartWaitDialog(WaitDialogManager.WaitDialogShowState.TestCompleteCurrentAU, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 0, 1000)
 
-                Case WaitDialogManager.WaitDialogShowState.StartAgain
-                    My.Component.ApplicationManager.StartWaitDialog(WaitDialogManager.WaitDialogShowState.StartAgain, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 2000, 1000)
+                Case WaitDialogManager.WaitDialogShowState.StartAgainExercice
+                    AssignedUnits.My.Component.ApplicationManager.StartWaitDialog(WaitDialogManager.WaitDialogShowState.StartAgainExercice, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 2000, 1000)
 
                 Case Else
 
@@ -448,13 +448,13 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2016.Word
             ' base call restores this mode.
             If Me.pioOptions.UseWaitDialog Then
                 Me.currentMode = WaitDialogManager.WaitDialogShowState.GoToNextAU
-                My.Component.ApplicationManager.StartWaitDialog(WaitDialogManager.WaitDialogShowState.GoToNextAU, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 2000, 1000)
+                AssignedUnits.My.Component.ApplicationManager.StartWaitDialog(WaitDialogManager.WaitDialogShowState.GoToNextAU, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 2000, 1000)
             End If
 
             MyBase.ManageGoToNextAU()
 
             ' CloseWaitDialog is called even when the option is off and no dialog was started.
-            My.Component.ApplicationManager.CloseWaitDialog(WaitDialogManager.WaitDialogShowState.GoToNextAU)
+            AssignedUnits.My.Component.ApplicationManager.CloseWaitDialog(WaitDialogManager.WaitDialogShowState.GoToNextAU)
 
         End Sub
 
@@ -462,12 +462,12 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2016.Word
 
             If Me.pioOptions.UseWaitDialog Then
                 Me.currentMode = WaitDialogManager.WaitDialogShowState.TestCurrentAU
-                My.Component.ApplicationManager.StartWaitDialog(WaitDialogManager.WaitDialogShowState.TestCurrentAU, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 0, 1000)
+                AssignedUnits.My.Component.ApplicationManager.StartWaitDialog(WaitDialogManager.WaitDialogShowState.TestCurrentAU, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 0, 1000)
             End If
             ' The base result is kept so the dialog can be closed before returning it.
             Dim bResult As Boolean = MyBase.ManageTestCurrentAU
 
-            My.Component.ApplicationManager.CloseWaitDialog(WaitDialogManager.WaitDialogShowState.TestCurrentAU)
+            AssignedUnits.My.Component.ApplicationManager.CloseWaitDialog(WaitDialogManager.WaitDialogShowState.TestCurrentAU)
 
             Return bResult
         End Function
@@ -475,25 +475,25 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2016.Word
         Protected Overrides Function ManageTestCompleteCurrentAU() As Boolean
             If Me.pioOptions.UseWaitDialog Then
                 Me.currentMode = WaitDialogManager.WaitDialogShowState.TestCompleteCurrentAU
-                My.Component.ApplicationManager.StartWaitDialog(WaitDialogManager.WaitDialogShowState.TestCompleteCurrentAU, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 0, 1000)
+                AssignedUnits.My.Component.ApplicationManager.StartWaitDialog(WaitDialogManager.WaitDialogShowState.TestCompleteCurrentAU, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 0, 1000)
             End If
             ' The base result is kept so the dialog can be closed before returning it.
             Dim bResult As Boolean = MyBase.ManageTestCompleteCurrentAU
 
-            My.Component.ApplicationManager.CloseWaitDialog(WaitDialogManager.WaitDialogShowState.TestCompleteCurrentAU)
+            AssignedUnits.My.Component.ApplicationManager.CloseWaitDialog(WaitDialogManager.WaitDialogShowState.TestCompleteCurrentAU)
 
             Return bResult
         End Function
 
         Protected Overrides Sub FormsManagerOnStartAgain()
             If Me.pioOptions.UseWaitDialog Then
-                Me.currentMode = WaitDialogManager.WaitDialogShowState.StartAgain
-                My.Component.ApplicationManager.StartWaitDialog(WaitDialogManager.WaitDialogShowState.StartAgain, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 2000, 1000)
+                Me.currentMode = WaitDialogManager.WaitDialogShowState.StartAgainExercice
+                AssignedUnits.My.Component.ApplicationManager.StartWaitDialog(WaitDialogManager.WaitDialogShowState.StartAgainExercice, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 2000, 1000)
             End If
 
             MyBase.FormsManagerOnStartAgain()
 
-            My.Component.ApplicationManager.CloseWaitDialog(WaitDialogManager.WaitDialogShowState.StartAgain)
+            AssignedUnits.My.Component.ApplicationManager.CloseWaitDialog(WaitDialogManager.WaitDialogShowState.StartAgainExercice)
 
         End Sub
 
@@ -503,7 +503,7 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2016.Word
 
             ' Closes any wait dialog still in the message box state once the quit has been
             ' handled.
-            My.Component.ApplicationManager.CloseWaitDialog(WaitDialogManager.WaitDialogShowState.MessageBoxAU)
+            AssignedUnits.My.Component.ApplicationManager.CloseWaitDialog(WaitDialogManager.WaitDialogShowState.AfterQuitExercice)
 
         End Sub
 
@@ -518,7 +518,7 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2016.Word
 
             ' An exception reported from another AppDomain closes any wait dialog still in the
             ' message box state.
-            My.Component.ApplicationManager.CloseWaitDialog(WaitDialogManager.WaitDialogShowState.MessageBoxAU)
+            AssignedUnits.My.Component.ApplicationManager.CloseWaitDialog(WaitDialogManager.WaitDialogShowState.AfterQuitExercice)
 
         End Sub
 #End Region

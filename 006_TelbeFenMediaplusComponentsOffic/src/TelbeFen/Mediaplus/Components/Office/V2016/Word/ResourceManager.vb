@@ -29,23 +29,23 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2016.Word
 #Region "Functions Public Shared Read Only"
 
         Public Shared Function GetTitleStyle(posLangue As Int32) As String
-            Return ResourceManager.GetLocalResource(My.Resources.CommonResources.STYLE_TITLE_NAME, posLangue)
+            Return ResourceManager.GetLocalResource(AssignedUnits.My.Resources.CommonResources.STYLE_TITLE_NAME, posLangue)
         End Function
 
         Public Shared Function GetTitleCharStyle(posLangue As Int32) As String
-            Return ResourceManager.GetLocalResource(My.Resources.CommonResources.STYLE_TITLECHAR_NAME, posLangue)
+            Return ResourceManager.GetLocalResource(AssignedUnits.My.Resources.CommonResources.STYLE_TITLECHAR_NAME, posLangue)
         End Function
 
         Public Shared Function GetNormalStyle(posLangue As Int32) As String
-            Return ResourceManager.GetLocalResource(My.Resources.CommonResources.STYLE_NORMAL_NAME, posLangue)
+            Return ResourceManager.GetLocalResource(AssignedUnits.My.Resources.CommonResources.STYLE_NORMAL_NAME, posLangue)
         End Function
 
         Public Shared Function GetQuickAccessToolbar(posLangue As Int32) As String
-            Return ResourceManager.GetLocalResource(My.Resources.CommonResources.TOOLBAR_QUICKACCESS, posLangue)
+            Return ResourceManager.GetLocalResource(AssignedUnits.My.Resources.CommonResources.TOOLBAR_QUICKACCESS, posLangue)
         End Function
 
         Public Shared Function GetWordHelp(posLangue As Int32) As String
-            Return ResourceManager.GetLocalResource(My.Resources.CommonResources.WORD_HELP, posLangue)
+            Return ResourceManager.GetLocalResource(AssignedUnits.My.Resources.CommonResources.WORD_HELP, posLangue)
         End Function
 
 #End Region
@@ -65,15 +65,15 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2016.Word
 
 #Region "Internationnalisation"
         Public Shared Function GetDialogFindReplaceTitle(posLangue As Int32) As String
-            Return ResourceManager.GetLocalResource(My.Resources.CommonResources.DIALOG_FINDREPLACE_TITLE, posLangue)
+            Return ResourceManager.GetLocalResource(AssignedUnits.My.Resources.CommonResources.DIALOG_FINDREPLACE_TITLE, posLangue)
         End Function
 
         Public Shared Function GetLastAction(posLangue As Int32) As String
-            Return ResourceManager.GetLocalResource(My.Resources.CommonResources.TOOL_LASTACTION_NAME, posLangue)
+            Return ResourceManager.GetLocalResource(AssignedUnits.My.Resources.CommonResources.TOOL_LASTACTION_NAME, posLangue)
         End Function
 
         Public Shared Function GetNewDocumentName(posLangue As Int32) As String
-            Return ResourceManager.GetLocalResource(My.Resources.CommonResources.DOCUMENT_NEW_DOCUMENT_NAME, posLangue)
+            Return ResourceManager.GetLocalResource(AssignedUnits.My.Resources.CommonResources.DOCUMENT_NEW_DOCUMENT_NAME, posLangue)
         End Function
 
 #End Region

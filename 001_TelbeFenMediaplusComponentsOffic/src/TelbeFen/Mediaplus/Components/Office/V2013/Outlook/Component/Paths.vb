@@ -12,7 +12,7 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2013.Outlook.Component
 
         Public ReadOnly Property Workingfolder() As String
             Get
-                Return System.IO.Path.Combine(PersonalFolder, My.Component.Resources.AuResources.GetStringValue("JalralorExercise_Folder"))
+                Return System.IO.Path.Combine(PersonalFolder, AssignedUnits.My.Component.Resources.AuResources.GetStringValue("JalralorExercise_Folder"))
             End Get
         End Property
 
@@ -20,8 +20,8 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2013.Outlook.Component
             Get
                 ' The case-insensitive match keeps the templates folder name from being appended
                 ' twice. It matches anywhere in the path, not only in the last segment.
-                If TemplateRegistryPath.ToLower.IndexOf(My.Component.Resources.AuResources.GetStringValue("Templates_Folder").ToLower) = -1 Then
-                    Return System.IO.Path.Combine(TemplateRegistryPath, My.Component.Resources.AuResources.GetStringValue("Templates_Folder"))
+                If TemplateRegistryPath.ToLower.IndexOf(AssignedUnits.My.Component.Resources.AuResources.GetStringValue("Templates_Folder").ToLower) = -1 Then
+                    Return System.IO.Path.Combine(TemplateRegistryPath, AssignedUnits.My.Component.Resources.AuResources.GetStringValue("Templates_Folder"))
                 Else
                     Return TemplateRegistryPath
                 End If

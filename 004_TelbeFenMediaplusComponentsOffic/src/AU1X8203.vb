@@ -55,7 +55,7 @@ Friend Class AU1x8203
             Dim readyState = My.Component.PreInit.initAU(Resources)
             ' This must succeed first, because it sets up the working folder and resources
             ' used by every later step.
-            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return readyState
             End If
 
@@ -63,7 +63,7 @@ Friend Class AU1x8203
             ' Preinit spécifique à la buildingblock 
             ' Validation de l'application support utilisée 
             readyState = My.Component.PreInit.IsValidApplication()
-            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return readyState
             End If
@@ -126,7 +126,7 @@ Friend Class AU1x8203
             '-----------------------------------------------------------------------------
             ' Taches communes
             Dim readyState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
-            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return readyState
             End If
@@ -191,7 +191,7 @@ Friend Class AU1x8203
             '-----------------------------------------------------------------------------
             ' Taches communes
             Dim readyState = My.Component.InitComplete.CommonTasks()
-            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return readyState
             End If
@@ -205,7 +205,7 @@ Friend Class AU1x8203
             '-----------------------------------------------------------------------------
             'Operations finales
             readyState = My.Component.InitComplete.FinalTasks()
-            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return readyState
             End If
@@ -239,7 +239,7 @@ Friend Class AU1x8203
 
             ' Taches communes
             Dim readyState = My.Component.PreTest.CommonTasks()
-            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
@@ -249,35 +249,35 @@ Friend Class AU1x8203
 
             ' Controle si la base des données est ouverte
             readyState = My.Component.PreTest.IsDatabaseOpened(Me.Paths.Item("File_DestinationName_1"), Me.Paths)
-            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
 
             ' Controle si l'objet existe
             readyState = My.Component.PreTest.isObjectExist((My.Component.Resources.AuResources).GetStringValue("var_tableCommandes_Name"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
 
             ' Controle si l'objet est ouvert
             readyState = My.Component.PreTest.isObjectOpened((My.Component.Resources.AuResources).GetStringValue("var_tableCommandes_Name"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
 
             ' Controle si l'objet window est actif
             readyState = My.Component.PreTest.isObjectActivated((My.Component.Resources.AuResources).GetStringValue("var_tableCommandes_Name"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
 
             ' Controle l'objet en mode Edition 
             readyState = My.Component.PreTest.IsInEditMode(False)
-            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
@@ -285,14 +285,14 @@ Friend Class AU1x8203
             '-------------------------------------------------------------------
             ' Controle si l'onglet du ruban de l'objet est actif  
             readyState = My.Component.PreTest.IsValidMode((My.Component.Resources.AuResources).GetStringValue("var_tableCommandes_Name"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
 
             ' Taches finales
             readyState = My.Component.PreTest.FinalTasks()
-            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
@@ -347,7 +347,7 @@ Friend Class AU1x8203
             If Tfield.Fields.Count <> 4 Then
                 result.Message = (My.Component.Resources.AuResources).GetStringValue("Html_Response_SRF")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             ' Analyse des champs de la table Commandes
             For i As Integer = 0 To Tfield.Fields.Count - 1
@@ -379,42 +379,42 @@ Friend Class AU1x8203
                 ' with a message and no Score set; only exceptions signal a fault.
                 result.Message = (My.Component.Resources.AuResources).GetStringValue("Html_Response_B")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Controle du type du champ "CodeCli"
             If itemCodCli <> Microsoft.Office.Interop.Access.Dao.DataTypeEnum.dbText Then
                 result.Message = (My.Component.Resources.AuResources).GetStringValue("Html_Response_C")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Controle la taille du champ "CodeCli"
             If FieldCodCliSize <> 5 Then
                 result.Message = (My.Component.Resources.AuResources).GetStringValue("Html_Response_D")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Controle existence des chmaps 
             If FieldNumCom = -1 Or FieldDateCom = -1 Or FieldRegle = -1 Then
                 result.Message = (My.Component.Resources.AuResources).GetStringValue("Html_Response_F")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_F")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Controle si le nouveau champ est placé juste après ou avant le champ CodeCli
             If Not ((FieldDateCom + 1 = FieldCodCliPos And FieldRegle - 1 = FieldCodCliPos) Or (FieldRegle + 1 = FieldCodCliPos And FieldDateCom - 1 = FieldCodCliPos)) Then
                 result.Message = (My.Component.Resources.AuResources).GetStringValue("Html_Response_E")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_E")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Controle les positions relatives des champs NumCom, DateCom et Regle
             If Not (FieldNumCom = 0 And FieldDateCom = 1 And FieldRegle = 3) Then
                 result.Message = (My.Component.Resources.AuResources).GetStringValue("Html_Response_G")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_G")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Fin Test
@@ -435,7 +435,7 @@ Friend Class AU1x8203
         '-----------------------------------------------------------------------------
         ' Trace
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     ''' <summary>
@@ -451,12 +451,12 @@ Friend Class AU1x8203
             '-----------------------------------------------------------------------------
             ' Taches communes
             Dim readyState = My.Component.TestComplete.CommonTasks()
-            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On WarningReady, open files in the working folder are closed first. The
                 ' warning state is still returned unless that closing itself fails.
-                If readyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.WarningReady Then
+                If readyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
-                    If closeState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                    If closeState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return closeState
                     End If
@@ -477,7 +477,7 @@ Friend Class AU1x8203
             '-------------------------------------------------------------------
             ' Fermer les autres fichiers
             readyState = My.Component.TestComplete.CloseOtherFiles()
-            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return readyState
             End If
@@ -491,7 +491,7 @@ Friend Class AU1x8203
             ' Fermeture de tous les fichiers dans le dossier 
             ' Controle les elements restants ouverts a la fermeture
             readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
-            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return readyState
             End If

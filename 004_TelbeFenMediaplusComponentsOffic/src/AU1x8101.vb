@@ -29,7 +29,7 @@ Friend Class AU1x8101
 
 	''' <summary> Contient les paramêtres du user (LinkBase, ...). </summary>
 	Private userParameters As New UserParameters
-	Private common As New Common    ''' <summary> Contient quelques outils pour les UA </summary>
+	Private common As New Tools.Common    ''' <summary> Contient quelques outils pour les UA </summary>
 	Private dialogbox As New DialogBox
 	Private registry As New CleanRegistry
 
@@ -66,13 +66,13 @@ Friend Class AU1x8101
 
                'Initialisation
                rs = My.Component.PreInit.initAU(Resources)
-               If rs.ReadyState <> ocpp.AssignedUnit.ReadyState.EnuReadyState.ReadyOK Then
+               If rs.ReadyState <> ocpp.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    Return rs
                End If
 
                '5.2. l’application Microsoft Access doit être ouverte
                rs = My.Component.PreInit.IsValidApplication()
-               If rs.ReadyState <> ocpp.AssignedUnit.ReadyState.EnuReadyState.ReadyOK Then
+               If rs.ReadyState <> ocpp.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                    Return rs
                End If
@@ -139,7 +139,7 @@ Friend Class AU1x8101
 
 			'Initialisation
                rs = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
-			If rs.ReadyState <> ocpp.AssignedUnit.ReadyState.EnuReadyState.ReadyOK Then
+			If rs.ReadyState <> ocpp.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString, "Init")
 				Return rs
 			End If
@@ -182,13 +182,13 @@ Friend Class AU1x8101
 			Dim rs As ocpp.AssignedUnit.ReadyState
 
                rs = My.Component.InitComplete.CommonTasks()
-			If rs.ReadyState <> ocpp.AssignedUnit.ReadyState.EnuReadyState.ReadyOK Then
+			If rs.ReadyState <> ocpp.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                    Return rs
 			End If
 
                rs = My.Component.InitComplete.FinalTasks()
-               If rs.ReadyState <> ocpp.AssignedUnit.ReadyState.EnuReadyState.ReadyOK Then
+               If rs.ReadyState <> ocpp.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                    Return rs
                End If
@@ -221,7 +221,7 @@ Friend Class AU1x8101
                Dim rs As ocpp.AssignedUnit.ReadyState
 
                rs = My.Component.PreTest.CommonTasks()
-               If rs.ReadyState <> ocpp.AssignedUnit.ReadyState.EnuReadyState.ReadyOK Then
+               If rs.ReadyState <> ocpp.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                    Return rs
                End If
@@ -230,13 +230,13 @@ Friend Class AU1x8101
                My.Component.ApplicationManager.Activate()
 
                rs = My.Component.PreTest.IsInEditMode(False)
-               If rs.ReadyState <> ocpp.AssignedUnit.ReadyState.EnuReadyState.ReadyOK Then
+               If rs.ReadyState <> ocpp.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                    Return rs
                End If
 
                rs = My.Component.PreTest.FinalTasks()
-               If rs.ReadyState <> ocpp.AssignedUnit.ReadyState.EnuReadyState.ReadyOK Then
+               If rs.ReadyState <> ocpp.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                    Return rs
                End If
@@ -258,10 +258,10 @@ Friend Class AU1x8101
            Return MyBase.PreTest()
        End Function
 
-       Public Overrides Function Test(ByRef result As ocpp.Interfaces.AssignedUnit.Result) As ocpp.AssignedUnit.ReadyState
+       Public Overrides Function Test(ByRef result As Client.Plugin.Interfaces.AssignedUnit.Result) As ocpp.AssignedUnit.ReadyState
            ' result is assigned before the Try, so the caller's ByRef variable always holds a new
            ' Result, even when an exception is thrown.
-           result = New ocpp.Interfaces.AssignedUnit.Result
+           result = New Client.Plugin.Interfaces.AssignedUnit.Result
            TraceHelp.DebutTrace(Me.GetType.ToString, "Test")
 
            Try
@@ -273,7 +273,7 @@ Friend Class AU1x8101
                    TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
                    ' A failed check still returns ReadyOK. The grading outcome is carried by
                    ' result.Score and result.Message, not by the ready state.
-                   Return New ocpp.AssignedUnit.ReadyState(ocpp.AssignedUnit.ReadyState.EnuReadyState.ReadyOK)
+                   Return New ocpp.AssignedUnit.ReadyState(ocpp.AssignedUnit.ReadyState.EnuReadyState.Ok)
                End If
 
                '2) que l’apprenant a bien laissé la base de données ouverte.
@@ -281,7 +281,7 @@ Friend Class AU1x8101
                    result.Score = 0
                    result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
                    TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                   Return New ocpp.AssignedUnit.ReadyState(ocpp.AssignedUnit.ReadyState.EnuReadyState.ReadyOK)
+                   Return New ocpp.AssignedUnit.ReadyState(ocpp.AssignedUnit.ReadyState.EnuReadyState.Ok)
                End If
 
                '3) Objectif a atteindre : Ajouter une table parametres à la base de données JALRALOR_Test2.accdb
@@ -289,7 +289,7 @@ Friend Class AU1x8101
                    result.Score = 0
                    result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                    TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                   Return New ocpp.AssignedUnit.ReadyState(ocpp.AssignedUnit.ReadyState.EnuReadyState.ReadyOK)
+                   Return New ocpp.AssignedUnit.ReadyState(ocpp.AssignedUnit.ReadyState.EnuReadyState.Ok)
                End If
 
                ' Only a table count of exactly 16 or 17 passes. Any other count scores 0 with
@@ -299,7 +299,7 @@ Friend Class AU1x8101
                    result.Score = 0
                    result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
                    TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                   Return New ocpp.AssignedUnit.ReadyState(ocpp.AssignedUnit.ReadyState.EnuReadyState.ReadyOK)
+                   Return New ocpp.AssignedUnit.ReadyState(ocpp.AssignedUnit.ReadyState.EnuReadyState.Ok)
                End If
 
                result.Score = 100
@@ -318,7 +318,7 @@ Friend Class AU1x8101
            End Try
 
            TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-           Return New ocpp.AssignedUnit.ReadyState(ocpp.AssignedUnit.ReadyState.EnuReadyState.ReadyOK)
+           Return New ocpp.AssignedUnit.ReadyState(ocpp.AssignedUnit.ReadyState.EnuReadyState.Ok)
        End Function
 
        Public Overrides Function TestComplete() As ocpp.AssignedUnit.ReadyState
@@ -330,13 +330,13 @@ Friend Class AU1x8101
                ' The restore and close steps below run only when CommonTasks reports ReadyOK. On
                ' NotReadyKO, the files in the working folder are closed first. If that close
                ' fails, its state is returned in place of rs.
-               If rs.ReadyState = ocpp.AssignedUnit.ReadyState.EnuReadyState.ReadyOK Then
+               If rs.ReadyState = ocpp.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                Else
-                   If rs.ReadyState = ocpp.AssignedUnit.ReadyState.EnuReadyState.NotReadyKO Then
+                   If rs.ReadyState = ocpp.AssignedUnit.ReadyState.EnuReadyState.Ko Then
                        ' The working folder is passed so that only files opened from there are
                        ' closed before rs is returned.
                        Dim result As ocpp.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-                       If result.ReadyState <> ocpp.AssignedUnit.ReadyState.EnuReadyState.ReadyOK Then
+                       If result.ReadyState <> ocpp.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                            TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                            Return result
                        End If
@@ -355,7 +355,7 @@ Friend Class AU1x8101
 
                'Fermeture de tous les classeurs en cours, sauf le classeur de contrôle
                rs = My.Component.TestComplete.CloseOtherFiles()
-               If rs.ReadyState <> ocpp.AssignedUnit.ReadyState.EnuReadyState.ReadyOK Then
+               If rs.ReadyState <> ocpp.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                    Return rs
                End If
@@ -369,7 +369,7 @@ Friend Class AU1x8101
 
                'Fermeture de tous les classeurs
                rs = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-               If rs.ReadyState <> ocpp.AssignedUnit.ReadyState.EnuReadyState.ReadyOK Then
+               If rs.ReadyState <> ocpp.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                    Return rs
                End If

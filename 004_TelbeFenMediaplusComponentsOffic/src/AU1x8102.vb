@@ -73,13 +73,13 @@ Friend Class AU1x8102
 
             ' Appel à la méthode commune initAU 
             PreInit = My.Component.PreInit.initAU(Resources)
-            If PreInit.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyYes Then
+            If PreInit.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Exit Function
             End If
 
             ' Vérification présence d'une instance du logiciel 
             PreInit = My.Component.PreInit.IsValidApplication
-            If PreInit.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyYes Then
+            If PreInit.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Exit Function
             End If
@@ -139,7 +139,7 @@ Friend Class AU1x8102
             Init = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
             ' When a step returns a state other than ReadyYes, that state goes straight back
             ' to the caller and the later steps are skipped.
-            If Init.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyYes Then
+            If Init.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Exit Function
             End If
@@ -191,7 +191,7 @@ Friend Class AU1x8102
         Try
             'Appel des tâches communes à tous les initComplete des UA Jalralor
             InitComplete = My.Component.InitComplete.CommonTasks()
-            If InitComplete.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyYes Then
+            If InitComplete.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Exit Function
             End If
@@ -207,7 +207,7 @@ Friend Class AU1x8102
             '============================================================
             'Tâche commune à tous les InitComplete
             InitComplete = My.Component.InitComplete.FinalTasks
-            If InitComplete.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyYes Then
+            If InitComplete.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Tâche commune à tous les InitComplete écrire vos sous programme avant cet appel
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Exit Function
@@ -242,7 +242,7 @@ Friend Class AU1x8102
         Try
             ' Appel des tâches communes à tous les PreTest des UA Jalralor
             PreTest = My.Component.PreTest.CommonTasks
-            If PreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyYes Then
+            If PreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Exit Function
             End If
@@ -252,42 +252,42 @@ Friend Class AU1x8102
             My.Component.ApplicationManager.Activate()
             ' Vérifie si la base ouverte = Me.Paths("File_DestinationName_1"), si oui, s'occupe de la sauvegarder.
             PreTest = My.Component.PreTest.IsDatabaseOpened(Paths("File_DestinationName_1"), Paths)
-            If PreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyYes Then
+            If PreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Exit Function
             End If
 
             'Verification que l'objet à tester existe en tant que formulaire
             PreTest = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_ObjectName"), Microsoft.Office.Interop.Access.AcObjectType.acForm)
-            If PreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyYes Then
+            If PreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Exit Function
             End If
 
             'Verification que l'objet à tester existe en tant que table
             PreTest = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_ObjectName"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If PreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyYes Then
+            If PreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Exit Function
             End If
 
             'Si l'objet à tester est en modification, arrêter la modification
             PreTest = My.Component.PreTest.isInEditMode(False)
-            If PreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyYes Then
+            If PreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Exit Function
             End If
 
             'Verifier que l'objet est en mode Design
             PreTest = My.Component.PreTest.isValidMode(My.Component.Resources.AuResources.GetStringValue("Var_ObjectName"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If PreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyYes Then
+            If PreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Exit Function
             End If
 
             'Vérification du nom et du type des champs créés dans l'initCOmplete
             PreTest = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("Var_ObjectName"), initFieldTable)
-            If PreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyYes Then
+            If PreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Exit Function
             End If
@@ -296,7 +296,7 @@ Friend Class AU1x8102
             '===================== PRETEST_BLOC_9999 ====================
             '============================================================
             PreTest = My.Component.PreTest.FinalTasks
-            If PreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyYes Then
+            If PreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Exit Function
             End If
@@ -340,7 +340,7 @@ Friend Class AU1x8102
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
                 ' A wrong answer is not an error: the state is still ReadyYes, and the score
                 ' and message carry the outcome.
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyYes)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             End If
 
@@ -353,7 +353,7 @@ Friend Class AU1x8102
 
                 ' Question 2 fausse - on sort du test
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyYes)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             End If
 
@@ -368,7 +368,7 @@ Friend Class AU1x8102
 
                 ' Question 3 fausse - on sort du test
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyYes)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             End If
 
@@ -392,7 +392,7 @@ Friend Class AU1x8102
 
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyYes)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
 #End Region
@@ -407,13 +407,13 @@ Friend Class AU1x8102
         Try
             ' Appel des tâches communes à tous les TestComplete des UA Jalralor
             TestComplete = My.Component.TestComplete.CommonTasks
-            If TestComplete.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyYes Then
+            If TestComplete.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' With KeepGoing, the working-folder files are still closed. A failure while
                 ' closing takes priority over the KeepGoing state. Otherwise the KeepGoing
                 ' state is returned as it is.
-                If TestComplete.ReadyState = AssignedUnit.ReadyState.EnuReadyState.KeepGoing Then
+                If TestComplete.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim closeState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-                    If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyYes Then
+                    If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return closeState
                     End If
@@ -430,7 +430,7 @@ Friend Class AU1x8102
 
             'Fermer les autres fichiers
             TestComplete = My.Component.TestComplete.CloseOtherFiles()
-            If TestComplete.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyYes Then
+            If TestComplete.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Exit Function
             End If
@@ -440,7 +440,7 @@ Friend Class AU1x8102
 
             'Fermer les fichiers ouverts dans Jalralor
             TestComplete = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-            If TestComplete.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyYes Then
+            If TestComplete.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Exit Function
             End If

@@ -21,7 +21,7 @@ Friend Class AU1x8103
     ''' RestoreParamUser in TestComplete. Replacing it between phases would lose them.
     ''' </summary>
     Private oUserParameters As New UserParameters
-    Private oCommon As New Common
+    Private oCommon As New Tools.Common
     Private oDialogBox As New DialogBox
 #End Region
 
@@ -197,7 +197,7 @@ Friend Class AU1x8103
             My.Component.ApplicationManager.Application.DoCmd.OpenForm(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Var_Form"))
 
             'récupére les champs des tables
-            Me.initFieldTable = oCommon.getFields103(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Var_NameInitTable"), Common.paramField.nameAndSize, True)
+            Me.initFieldTable = oCommon.getFields103(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Var_NameInitTable"), Tools.Common.paramField.nameAndSize, True)
 
             'tâches à effectuer à la fin
             oReadyState = My.Component.InitComplete.FinalTasks()
@@ -333,7 +333,7 @@ Friend Class AU1x8103
             End If
 
             'Récupérer les champs de la table EndTable
-            endFieldTable = oCommon.getFields103(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Var_NameEndTable"), Common.paramField.nameAndSize, False)
+            endFieldTable = oCommon.getFields103(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Var_NameEndTable"), Tools.Common.paramField.nameAndSize, False)
             ' Structure is checked before the record count, so a table with the wrong fields
             ' gets Html_Response_C even if it also holds records.
             If Not Equals103(Me.initFieldTable, endFieldTable) Then
@@ -389,7 +389,7 @@ Friend Class AU1x8103
                 ' On Retry, files in the working folder are closed before returning, and if
                 ' that closing fails its state is returned instead of Retry. Any other state
                 ' that is not Ok is returned with no closing.
-                If oReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Retry Then
+                If oReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim oState As AssignedUnit.ReadyState
                     oState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
                     If Not oState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then

@@ -70,11 +70,11 @@ Friend Class AU1x8104
         Try
             Dim OpRes As ReadyState
             OpRes = My.Component.PreInit.initAU(Resources)
-            If OpRes.ReadyState <> ReadyState.EnuReadyState.ReadyOk Then
+            If OpRes.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return OpRes
             End If
             OpRes = My.Component.PreInit.IsValidApplication()
-            If OpRes.ReadyState <> ReadyState.EnuReadyState.ReadyOk Then
+            If OpRes.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return OpRes
             End If
@@ -113,7 +113,7 @@ Friend Class AU1x8104
         Try
             Dim OpRes As ReadyState
             OpRes = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
-            If OpRes.ReadyState <> ReadyState.EnuReadyState.ReadyOk Then
+            If OpRes.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return OpRes
             End If
@@ -162,7 +162,7 @@ Friend Class AU1x8104
             Dim OpRes As ReadyState
 
             OpRes = My.Component.InitComplete.CommonTasks()
-            If OpRes.ReadyState <> ReadyState.EnuReadyState.ReadyOk Then
+            If OpRes.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return OpRes
             End If
@@ -180,7 +180,7 @@ Friend Class AU1x8104
             ' This uses DAO TableDef.RecordCount for the table named by Var_Table.
             countRecord = My.Component.ApplicationManager.Application.CurrentDb().TableDefs(My.Component.Resources.AuResources.GetStringValue("Var_Table")).RecordCount
             OpRes = My.Component.InitComplete.FinalTasks()
-            If OpRes.ReadyState <> ReadyState.EnuReadyState.ReadyOk Then
+            If OpRes.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return OpRes
             End If
@@ -208,7 +208,7 @@ Friend Class AU1x8104
 
             Dim OpRes As ReadyState
             OpRes = My.Component.PreTest.CommonTasks()
-            If OpRes.ReadyState <> ReadyState.EnuReadyState.ReadyOk Then
+            If OpRes.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return OpRes
             End If
@@ -220,44 +220,44 @@ Friend Class AU1x8104
             ' Later checks assume the earlier ones passed, for example the table is opened,
             ' then active, then in datasheet view.
             OpRes = My.Component.PreTest.IsDatabaseOpened(Paths("File_DestinationName_1"), Paths)
-            If OpRes.ReadyState <> ReadyState.EnuReadyState.ReadyOk Then
+            If OpRes.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return OpRes
             End If
 
             'controls table
             OpRes = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If OpRes.ReadyState <> ReadyState.EnuReadyState.ReadyOk Then
+            If OpRes.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return OpRes
             End If
 
             OpRes = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If OpRes.ReadyState <> ReadyState.EnuReadyState.ReadyOk Then
+            If OpRes.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return OpRes
             End If
 
             OpRes = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If OpRes.ReadyState <> ReadyState.EnuReadyState.ReadyOk Then
+            If OpRes.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return OpRes
             End If
 
             OpRes = My.Component.PreTest.IsInEditMode(False)
-            If OpRes.ReadyState <> ReadyState.EnuReadyState.ReadyOk Then
+            If OpRes.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return OpRes
             End If
 
             OpRes = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If OpRes.ReadyState <> ReadyState.EnuReadyState.ReadyOk Then
+            If OpRes.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return OpRes
             End If
 
             OpRes = My.Component.PreTest.isTableViewOk(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcCurrentView.acCurViewDatasheet)
-            If OpRes.ReadyState <> ReadyState.EnuReadyState.ReadyOk Then
+            If OpRes.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return OpRes
             End If
@@ -265,17 +265,17 @@ Friend Class AU1x8104
             ' This compares against the InitComplete snapshot, so it needs InitComplete to
             ' have run in the same instance.
             OpRes = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("Var_Table"), initFieldTable)
-            If OpRes.ReadyState <> ReadyState.EnuReadyState.ReadyOk Then
+            If OpRes.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return OpRes
             End If
             OpRes = My.Component.PreTest.CountRecord(My.Component.Resources.AuResources.GetStringValue("Var_Table"), countRecord)
-            If OpRes.ReadyState <> ReadyState.EnuReadyState.ReadyOk Then
+            If OpRes.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return OpRes
             End If
             OpRes = My.Component.PreTest.FinalTasks()
-            If OpRes.ReadyState <> ReadyState.EnuReadyState.ReadyOk Then
+            If OpRes.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return OpRes
             End If
@@ -316,7 +316,7 @@ Friend Class AU1x8104
                     ' A learner mistake still returns ReadyOk, because the result is carried
                     ' by result.Message. Score is left as the new Result holds it, and only a
                     ' full pass sets it to 100.
-                    Return New ReadyState(ReadyState.EnuReadyState.ReadyOk)
+                    Return New ReadyState(ReadyState.EnuReadyState.Ok)
                 End If
             Next
             ' The controls are looked up by the names in Var_FieldDate and Var_FieldAdress.
@@ -329,11 +329,11 @@ Friend Class AU1x8104
             If firstColumnOrder > simpleFieldOrder Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New ReadyState(ReadyState.EnuReadyState.ReadyOk)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             ElseIf firstColumnOrder <> simpleFieldOrder - 1 Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New ReadyState(ReadyState.EnuReadyState.ReadyOk)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
             result.Score = 100
             result.Message = My.Component.Resources.AuResources.HtmlWellDone
@@ -349,7 +349,7 @@ Friend Class AU1x8104
         End Try
         '__________________Success_____________________//
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New ReadyState(ReadyState.EnuReadyState.ReadyOk)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
     End Function
 
 #End Region
@@ -362,12 +362,12 @@ Friend Class AU1x8104
             Dim OpRes As ReadyState
 
             OpRes = My.Component.TestComplete.CommonTasks()
-            If OpRes.ReadyState <> ReadyState.EnuReadyState.ReadyOk Then
+            If OpRes.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' Only a Guide state closes the working-folder files before returning. Any
                 ' other non-ready state returns at once and leaves them open.
-                If OpRes.ReadyState = ReadyState.EnuReadyState.Guide Then
+                If OpRes.ReadyState = ReadyState.EnuReadyState.Ko Then
                     Dim closeRes As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-                    If closeRes.ReadyState <> ReadyState.EnuReadyState.ReadyOk Then
+                    If closeRes.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return closeRes
                     End If
@@ -385,7 +385,7 @@ Friend Class AU1x8104
 
 
             OpRes = My.Component.TestComplete.CloseOtherFiles()
-            If OpRes.ReadyState <> ReadyState.EnuReadyState.ReadyOk Then
+            If OpRes.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return OpRes
             End If
@@ -396,7 +396,7 @@ Friend Class AU1x8104
 
 
             OpRes = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-            If OpRes.ReadyState <> ReadyState.EnuReadyState.ReadyOk Then
+            If OpRes.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return OpRes
             End If

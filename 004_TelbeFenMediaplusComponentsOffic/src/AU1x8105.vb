@@ -66,7 +66,7 @@ Class AU1x8105
             Dim oStateReadyContext As AssignedUnit.ReadyState = My.Component.PreInit.initAU(Resources)
             ' initAU has to run first. Everything after it, including the application check,
             ' relies on the resources it prepares.
-            If oStateReadyContext.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then
+            If oStateReadyContext.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return oStateReadyContext
             End If
 
@@ -76,7 +76,7 @@ Class AU1x8105
             oStateReadyContext = My.Component.PreInit.IsValidApplication
             ' Stop before the working folder is emptied or any settings are saved if Access is not
             ' usable. Otherwise TestComplete would have nothing consistent to restore.
-            If oStateReadyContext.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then
+            If oStateReadyContext.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return oStateReadyContext
             End If
@@ -140,7 +140,7 @@ Class AU1x8105
             ' Common task pour toutes les uniteFormatives
             '-------
             Dim oStateReadyContext As AssignedUnit.ReadyState = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
-            If oStateReadyContext.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then
+            If oStateReadyContext.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString, "Init")
                 Return oStateReadyContext
             End If
@@ -205,7 +205,7 @@ Class AU1x8105
             ' Common task pour toutes les uniteFormatives
             '-------
             Dim oStateReadyContext As AssignedUnit.ReadyState = My.Component.InitComplete.CommonTasks()
-            If oStateReadyContext.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then
+            If oStateReadyContext.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString, "InitComplete")
                 Return oStateReadyContext
             End If
@@ -226,7 +226,7 @@ Class AU1x8105
             ' Final task 
             '-------
             oStateReadyContext = My.Component.InitComplete.FinalTasks()
-            If oStateReadyContext.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then
+            If oStateReadyContext.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString, "InitComplete")
                 Return oStateReadyContext
             End If
@@ -259,7 +259,7 @@ Class AU1x8105
             ' Common task pour toutes les uniteFormatives
             '-------
             Dim oStateReadyContext As AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks()
-            If oStateReadyContext.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then
+            If oStateReadyContext.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return oStateReadyContext
             End If
@@ -276,7 +276,7 @@ Class AU1x8105
             ' The checks run in a fixed order, and the first non-READY state is returned to the
             ' learner. The database is checked first because the later checks read objects inside
             ' it.
-            If oStateReadyContext.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then
+            If oStateReadyContext.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return oStateReadyContext
             End If
@@ -284,7 +284,7 @@ Class AU1x8105
             'le nom de la table doit exister
             oStateReadyContext = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Table"), _
                                                        AccessInterop.AcObjectType.acTable)
-            If oStateReadyContext.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then
+            If oStateReadyContext.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return oStateReadyContext
             End If
@@ -292,7 +292,7 @@ Class AU1x8105
             'la requete ne doit pas être ouverte
             oStateReadyContext = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("Var_Table"), _
                                                        AccessInterop.AcObjectType.acTable)
-            If oStateReadyContext.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then
+            If oStateReadyContext.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return oStateReadyContext
             End If
@@ -300,14 +300,14 @@ Class AU1x8105
             'la table doit être activée
             oStateReadyContext = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("Var_Table"), _
                                                AccessInterop.AcObjectType.acTable)
-            If oStateReadyContext.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then
+            If oStateReadyContext.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return oStateReadyContext
             End If
 
             ' doit être hors du mode edition
             oStateReadyContext = My.Component.PreTest.IsInEditMode(False)
-            If oStateReadyContext.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then
+            If oStateReadyContext.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return oStateReadyContext
             End If
@@ -318,7 +318,7 @@ Class AU1x8105
            AccessInterop.AcObjectType.acTable)
             ' Normal mode and datasheet view are checked separately. The table must pass both
             ' before the record is read.
-            If oStateReadyContext.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then
+            If oStateReadyContext.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return oStateReadyContext
             End If
@@ -327,7 +327,7 @@ Class AU1x8105
             'id datasheet table : La table doit être en mode feuille de données
             oStateReadyContext = My.Component.PreTest.isTableViewOk(My.Component.Resources.AuResources.GetStringValue("Var_Table"), _
                                                                     AccessInterop.AcCurrentView.acCurViewDatasheet)
-            If oStateReadyContext.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then
+            If oStateReadyContext.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return oStateReadyContext
             End If
@@ -337,7 +337,7 @@ Class AU1x8105
             oStateReadyContext = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("Var_Table"), initFieldTable)
             ' Fails if the learner renamed, added or removed fields compared with the layout
             ' captured in InitComplete. Test depends on the field positions staying the same.
-            If oStateReadyContext.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then
+            If oStateReadyContext.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return oStateReadyContext
             End If
@@ -347,7 +347,7 @@ Class AU1x8105
             ' Final task 
             '-------
             oStateReadyContext = My.Component.PreTest.FinalTasks()
-            If oStateReadyContext.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then
+            If oStateReadyContext.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return oStateReadyContext
             End If
@@ -394,7 +394,7 @@ Class AU1x8105
             If dbc.RecordCount = 51 Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_SRF")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.READY)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Any count other than 51 or 52 is reported with the actual count put in place of
@@ -403,7 +403,7 @@ Class AU1x8105
             If dbc.RecordCount <> 52 Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B").Replace("#1", dbc.RecordCount)
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.READY)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             '----------------------------------------------
@@ -424,7 +424,7 @@ Class AU1x8105
             If rec.NoMatch Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.READY)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             ' Every field except the last must be filled. The field at index 8 is then required to
             ' be empty. Both rules point at the same column only when the table has exactly nine
@@ -443,7 +443,7 @@ Class AU1x8105
             If Not Found Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_D")
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_D")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.READY)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             '----------------------------------------------
@@ -488,7 +488,7 @@ Class AU1x8105
             If Not Found Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_D")
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_D")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.READY)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Reached only when every check passed. This is the only path that sets a score.
@@ -511,7 +511,7 @@ Class AU1x8105
         End Try
 
         Tools.TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.READY)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function 'READ THIS    => DO NOT DELETE
 
     '------------------------------------------------------------------------------------
@@ -525,16 +525,16 @@ Class AU1x8105
             ' Common task pour toutes les uniteFormies
             '-------
             Dim oStateReadyContext As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks()
-            If oStateReadyContext.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then
+            If oStateReadyContext.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' FINWITHERRORS still closes files in the working folder before returning. This
                 ' keeps them from staying locked for the next run. Other non-READY states return
                 ' at once.
-                If oStateReadyContext.ReadyState = AssignedUnit.ReadyState.EnuReadyState.FINWITHERRORS Then
+                If oStateReadyContext.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     '----------------------------------------------
                     ' Close all files in Jalralor folders
                     '-------
                     Dim oStateReadyContextToReturn As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
-                    If oStateReadyContextToReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then
+                    If oStateReadyContextToReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                         Return oStateReadyContextToReturn
                     End If
@@ -565,7 +565,7 @@ Class AU1x8105
             ' The order matters. Database settings are restored while the file is still open, and
             ' the user settings only after the working file and the other files are closed. A
             ' non-READY result here returns before the user settings are restored.
-            If oStateReadyContext.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then
+            If oStateReadyContext.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return oStateReadyContext
             End If
@@ -579,7 +579,7 @@ Class AU1x8105
             ' Close all files in Jalralor folders
             '-------
             oStateReadyContext = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
-            If oStateReadyContext.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then
+            If oStateReadyContext.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return oStateReadyContext
             End If

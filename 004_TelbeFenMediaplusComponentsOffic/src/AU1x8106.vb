@@ -14,7 +14,7 @@ Friend Class AU1x8106
 
 
     Dim myUserParameters As New UserParameters
-    Dim commonTool As New Common
+    Dim commonTool As New Tools.Common
     Dim myDialogBox As New DialogBox
     ''' <summary>
     ''' Field names in their initial order, filled in InitComplete and compared in PreTest.
@@ -121,7 +121,7 @@ Friend Class AU1x8106
     Public Overrides Function Init() As AssignedUnit.ReadyState
         TraceHelp.DebutTrace(Me.GetType.ToString(), "Init")
 
-        Dim fileInfos As Component.FileInfos
+        Dim fileInfos As Client.Plugin.Base.Component.FileInfos
         Try
             Dim myReadyState As AssignedUnit.ReadyState = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
             If (myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
@@ -129,20 +129,20 @@ Friend Class AU1x8106
                 Return myReadyState
             End If
 
-            Dim folderInfos As New Component.FolderInfos()
+            Dim folderInfos As New Client.Plugin.Base.Component.FolderInfos()
 
             'Set Folders
             folderInfos.SourceFolder = CType(Paths, Component.Paths).SourceFilePath
             folderInfos.DestinationFolder = CType(Paths, Component.Paths).WorkingFolder
 
             'Get Folder Value in Resource File
-            fileInfos = New Component.FileInfos(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("File_SourceName_1"), CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            fileInfos = New Client.Plugin.Base.Component.FileInfos(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("File_SourceName_1"), CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
             ' One source/destination pair read from the resources.
             ' Paths.Item("File_DestinationName_1") later refers to the same copied file.
             folderInfos.FileInfosList.Add(fileInfos)
 
             'copy files
-            Component.FileSystem.FileCopy(folderInfos, False)
+            Client.Plugin.Base.Component.FileSystem.FileCopy(folderInfos, False)
 
             'open database
             My.Component.ApplicationManager.Application.OpenCurrentDatabase(CType(Paths, Component.Paths).Item("File_DestinationName_1"), False)
@@ -192,7 +192,7 @@ Friend Class AU1x8106
             'ouverture de la table pour récupérer la grille (DoCmd.OpenTable ne marche pas puisque lors de l'ouverture d'une table, acTextBox = 9 (normalement 3))
             My.Component.ApplicationManager.Application.DoCmd.OpenTable(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcView.acViewNormal, Microsoft.Office.Interop.Access.AcOpenDataMode.acEdit)
             'Récupération des champs de la table dans l'ordre initial
-            initFieldTable = commonTool.getFields(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Table"), Common.paramField.name, True)
+            initFieldTable = commonTool.getFields(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Table"), Tools.Common.paramField.name, True)
             'Récupération du nombre d'enregistements
             countRecord = My.Component.ApplicationManager.Application.CurrentDb.TableDefs(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Table")).RecordCount
 
@@ -373,7 +373,7 @@ Friend Class AU1x8106
                 ' returned, and restoring the saved settings is skipped. A failure while closing
                 ' is returned in place of the Warning. Any other non-Ok state returns at once with
                 ' nothing closed.
-                If (myReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Warning) Then
+                If (myReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko) Then
 
                     Dim myCloseReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(CType(Paths, Component.Paths).WorkingFolder)
 

@@ -80,10 +80,10 @@ Friend Class AU1x8108
 
         Try
             iReadyState = My.Component.PreInit.initAU(Me.Resources)
-            If iReadyState.ReadyState <> enuReadyState.ReadyStateIsOk Then Return iReadyState
+            If iReadyState.ReadyState <> enuReadyState.Ok Then Return iReadyState
 
             iReadyState = My.Component.PreInit.IsValidApplication()
-            If Not iReadyState.ReadyState = enuReadyState.ReadyStateIsOk Then
+            If Not iReadyState.ReadyState = enuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return iReadyState
             End If
@@ -136,7 +136,7 @@ Friend Class AU1x8108
         Try
 
             iReadyState = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
-            If iReadyState.ReadyState <> enuReadyState.ReadyStateIsOk Then
+            If iReadyState.ReadyState <> enuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString, "Init")
                 Return iReadyState
             End If
@@ -188,7 +188,7 @@ Friend Class AU1x8108
         Try
 
             iReadyState = My.Component.InitComplete.CommonTasks()
-            If iReadyState.ReadyState <> enuReadyState.ReadyStateIsOk Then
+            If iReadyState.ReadyState <> enuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return iReadyState
             End If
@@ -205,7 +205,7 @@ Friend Class AU1x8108
             countRecord = My.Component.ApplicationManager.Application.CurrentDb.TableDefs(My.Component.Resources.AuResources.GetStringValue("Var_Table")).RecordCount()
 
             iReadyState = My.Component.InitComplete.FinalTasks()
-            If iReadyState.ReadyState <> enuReadyState.ReadyStateIsOk Then
+            If iReadyState.ReadyState <> enuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return iReadyState
             End If
@@ -242,7 +242,7 @@ Friend Class AU1x8108
             End If
 
             iReadyState = My.Component.PreTest.CommonTasks()
-            If iReadyState.ReadyState <> enuReadyState.ReadyStateIsOk Then
+            If iReadyState.ReadyState <> enuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return iReadyState
             End If
@@ -258,43 +258,43 @@ Friend Class AU1x8108
             ' row count are read. Test also reads Screen.ActiveDatasheet, so it relies on this
             ' table being the active object.
             iReadyState = My.Component.PreTest.IsDatabaseOpened(Me.Paths("File_DestinationName_1"), Me.Paths)
-            If iReadyState.ReadyState <> enuReadyState.ReadyStateIsOk Then
+            If iReadyState.ReadyState <> enuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return iReadyState
             End If
 
             iReadyState = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Table"), AcObjectType.acTable)
-            If iReadyState.ReadyState <> enuReadyState.ReadyStateIsOk Then
+            If iReadyState.ReadyState <> enuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return iReadyState
             End If
 
             iReadyState = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("Var_Table"), AcObjectType.acTable)
-            If iReadyState.ReadyState <> enuReadyState.ReadyStateIsOk Then
+            If iReadyState.ReadyState <> enuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return iReadyState
             End If
 
             iReadyState = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("Var_Table"), AcObjectType.acTable)
-            If iReadyState.ReadyState <> enuReadyState.ReadyStateIsOk Then
+            If iReadyState.ReadyState <> enuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return iReadyState
             End If
 
             iReadyState = My.Component.PreTest.IsInEditMode(False)
-            If iReadyState.ReadyState <> enuReadyState.ReadyStateIsOk Then
+            If iReadyState.ReadyState <> enuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return iReadyState
             End If
 
             iReadyState = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Table"), AcObjectType.acTable)
-            If iReadyState.ReadyState <> enuReadyState.ReadyStateIsOk Then
+            If iReadyState.ReadyState <> enuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return iReadyState
             End If
 
             iReadyState = My.Component.PreTest.isTableViewOk(My.Component.Resources.AuResources.GetStringValue("Var_Table"), AcCurrentView.acCurViewDatasheet)
-            If iReadyState.ReadyState <> enuReadyState.ReadyStateIsOk Then
+            If iReadyState.ReadyState <> enuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return iReadyState
             End If
@@ -302,7 +302,7 @@ Friend Class AU1x8108
             ' Compares the table's current fields with the names captured in InitComplete, so
             ' adding, removing or renaming a column stops the test.
             iReadyState = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("Var_Table"), initFieldTable)
-            If iReadyState.ReadyState <> enuReadyState.ReadyStateIsOk Then
+            If iReadyState.ReadyState <> enuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return iReadyState
             End If
@@ -310,13 +310,13 @@ Friend Class AU1x8108
             ' countRecord is the row count taken in InitComplete. It is still 0 if InitComplete
             ' did not reach that line.
             iReadyState = My.Component.PreTest.CountRecord(My.Component.Resources.AuResources.GetStringValue("Var_Table"), countRecord)
-            If iReadyState.ReadyState <> enuReadyState.ReadyStateIsOk Then
+            If iReadyState.ReadyState <> enuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return iReadyState
             End If
 
             iReadyState = My.Component.PreTest.FinalTasks()
-            If iReadyState.ReadyState <> enuReadyState.ReadyStateIsOk Then
+            If iReadyState.ReadyState <> enuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return iReadyState
             End If
@@ -351,13 +351,13 @@ Friend Class AU1x8108
             If CType(My.Component.ApplicationManager.Application.Screen.ActiveDatasheet.Controls.Item(My.Component.Resources.AuResources.GetStringValue("Var_FieldDate")), TextBox).ColumnHidden Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(enuReadyState.ReadyStateIsOk)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(enuReadyState.Ok)
             End If
 
             If ModifDataSheet(My.Component.ApplicationManager.Application) Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(enuReadyState.ReadyStateIsOk)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(enuReadyState.Ok)
             End If
 
             ' CInt throws if Var_Number is not numeric. CurrentRecord counts from 1 in the
@@ -365,7 +365,7 @@ Friend Class AU1x8108
             If My.Component.ApplicationManager.Application.Screen.ActiveDatasheet.CurrentRecord <> CInt(My.Component.Resources.AuResources.GetStringValue("Var_Number")) Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(enuReadyState.ReadyStateIsOk)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(enuReadyState.Ok)
             End If
 
             ' The score is set only here, after the column, datasheet and record checks have all
@@ -386,7 +386,7 @@ Friend Class AU1x8108
         End Try
 
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(enuReadyState.ReadyStateIsOk)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(enuReadyState.Ok)
     End Function
 
 
@@ -401,12 +401,12 @@ Friend Class AU1x8108
             End If
 
             iReadyState = My.Component.TestComplete.CommonTasks()
-            If iReadyState.ReadyState <> enuReadyState.ReadyStateIsOk Then
+            If iReadyState.ReadyState <> enuReadyState.Ok Then
                 ' After a ReadyStateIsKo result, files in the working folder are still closed
                 ' before returning. Any other non-OK state returns without closing them.
-                If iReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.ReadyStateIsKo Then
+                If iReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ko Then
                     Dim closeReadyState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
-                    If closeReadyState.ReadyState <> enuReadyState.ReadyStateIsOk Then
+                    If closeReadyState.ReadyState <> enuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return closeReadyState
                     End If
@@ -423,7 +423,7 @@ Friend Class AU1x8108
             My.Component.TestComplete.CloseWorkingFile(Me.Paths.Item("File_DestinationName_1"), Me.Paths)
 
             iReadyState = My.Component.TestComplete.CloseOtherFiles()
-            If iReadyState.ReadyState <> enuReadyState.ReadyStateIsOk Then
+            If iReadyState.ReadyState <> enuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return iReadyState
             End If
@@ -431,7 +431,7 @@ Friend Class AU1x8108
             My.Component.TestComplete.RestoreParamUser(userParameters)
 
             iReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
-            If iReadyState.ReadyState <> enuReadyState.ReadyStateIsOk Then
+            If iReadyState.ReadyState <> enuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return iReadyState
             End If

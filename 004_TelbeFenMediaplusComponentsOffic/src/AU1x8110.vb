@@ -24,7 +24,7 @@ Friend Class AU1x8110
     ''' object in TestComplete. Replacing it between phases would lose what must be restored.
     ''' </summary>
     Private userParams As New UserParameters()
-    Private commonTools As New Common()
+    Private commonTools As New Tools.Common()
     Private dialogBoxTools As New DialogBox()
     ''' <summary>
     ''' Field names of the table, captured in InitComplete right after it is opened. PreTest
@@ -217,7 +217,7 @@ Friend Class AU1x8110
             ApplicationManager.Application.DoCmd.OpenTable(My.Component.Resources.AuResources.GetStringValue("Var_Table"), AcView.acViewNormal, AcOpenDataMode.acEdit)
             ' Taken after the table is open, so the snapshot matches what the learner starts
             ' from.
-            initFieldTable = commonTools.getFields(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Common.paramField.name, True)
+            initFieldTable = commonTools.getFields(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Tools.Common.paramField.name, True)
 
             'Tâches à effectuer pour terminer l'InitComplete.
             enuCommon = My.Component.InitComplete.FinalTasks()
@@ -425,7 +425,7 @@ Friend Class AU1x8110
             If enuCommon.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 ' With NotForceOk, the files in the working folder are still closed before the
                 ' state is returned. If that close fails, its state is returned instead.
-                If enuCommon.ReadyState = AssignedUnit.ReadyState.enuReadyState.NotForceOk Then
+                If enuCommon.ReadyState = AssignedUnit.ReadyState.enuReadyState.Ko Then
                     Dim enuClose As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
 
                     If enuClose.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then

@@ -16,7 +16,7 @@ Friend Class AU1x8111
     ''' for the whole session; replacing it between those phases would restore empty settings.
     ''' </summary>
     Private userParameters As New UserParameters
-    Private common As New Common
+    Private common As New Tools.Common
     Private dialogbox As New DialogBox
     Private initFieldTable As New MyListOfString
     Private countRecord As Integer = 0
@@ -62,12 +62,12 @@ Friend Class AU1x8111
             ' A non-Ok state from initAU is returned without the closing trace call that the
             ' other early returns make.
             Dim State As AssignedUnit.ReadyState = My.Component.PreInit.initAU(Resources)
-            If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OkState Then
+            If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return State
             End If
 
             State = My.Component.PreInit.IsValidApplication()
-            If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OkState Then
+            If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return State
             End If
@@ -116,7 +116,7 @@ Friend Class AU1x8111
         Try
             Dim State As AssignedUnit.ReadyState = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
 
-            If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OkState Then
+            If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return State
             End If
@@ -165,7 +165,7 @@ Friend Class AU1x8111
 
             Dim State As AssignedUnit.ReadyState = My.Component.InitComplete.CommonTasks
 
-            If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OkState Then
+            If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return State
             End If
@@ -184,7 +184,7 @@ Friend Class AU1x8111
             countRecord = My.Component.ApplicationManager.Application.CurrentDb.TableDefs(DirectCast(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Table")).RecordCount
 
             State = My.Component.InitComplete.FinalTasks
-            If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OkState Then
+            If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return State
             End If
@@ -210,7 +210,7 @@ Friend Class AU1x8111
         Try
 
             Dim state As AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OkState Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
 
@@ -223,76 +223,76 @@ Friend Class AU1x8111
 
             state = My.Component.PreTest.IsDatabaseOpened(Paths("File_DestinationName_1"), Paths)
 
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OkState Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
             '' Vérifie si l'objet "Table" existe
             state = My.Component.PreTest.isObjectExist(DirectCast(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Table"), AcObjectType.acTable)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OkState Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
             'Vérifie si l'objet "Table" est ouvert 
             state = My.Component.PreTest.isObjectOpened(DirectCast(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Table"), AcObjectType.acTable)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OkState Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
             'Vérifie si objet "Table" activé
             state = My.Component.PreTest.isObjectActivated(DirectCast(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Table"), AcObjectType.acTable)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OkState Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
             'Vérifie si l'application est en mode édition 
             state = My.Component.PreTest.IsInEditMode(False)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OkState Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
             'Vérifie si l'objet "Table" est dans un mode valide
             state = My.Component.PreTest.IsValidMode(DirectCast(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Table"), AcObjectType.acTable)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OkState Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
             'Contrôle si vue feuille de données OK 
             state = My.Component.PreTest.isTableViewOk(DirectCast(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Table"), AcCurrentView.acCurViewDatasheet)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OkState Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
             'Contrôle si field table ok 
             state = My.Component.PreTest.FieldTableOK(DirectCast(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Table"), initFieldTable)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OkState Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
             'Contrôle si record table ok
             state = My.Component.PreTest.CountRecord(DirectCast(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Table"), countRecord)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OkState Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
             'Contrôle si Champ Date est vide
             state = DateEmpty()
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OkState Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
             state = My.Component.PreTest.FinalTasks()
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OkState Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
@@ -355,14 +355,14 @@ Friend Class AU1x8111
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
                 ' A wrong answer still returns OkState and only sets a message. Score keeps
                 ' the value a new Result has, and only the full success path sets it to 100.
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OkState)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             ' A sort string that lacks the expected text entirely gets Html_Response_SRF. With
             ' table T and date field D, a sort of "[T].[X]" lands here.
             If CType(My.Component.ApplicationManager.Application.Screen.ActiveDatasheet, Microsoft.Office.Interop.Access._Form3).OrderBy.IndexOf(OrderByField) = -1 Then
                 result.Message = DirectCast(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OkState)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' This is reached only when the expected text is somewhere in OrderBy, so a
@@ -371,7 +371,7 @@ Friend Class AU1x8111
             If CType(My.Component.ApplicationManager.Application.Screen.ActiveDatasheet, Microsoft.Office.Interop.Access._Form3).OrderBy <> OrderByField Then
                 result.Message = DirectCast(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OkState)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             result.Score = 100
@@ -390,7 +390,7 @@ Friend Class AU1x8111
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OkState)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As AssignedUnit.ReadyState
@@ -398,13 +398,13 @@ Friend Class AU1x8111
         Try
 
             Dim state As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OkState Then
-                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Warning Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     ' On a Warning from CommonTasks, files in the working folder are still
                     ' closed. The Warning itself is then returned, unless the closing fails
                     ' and returns its own state.
                     state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-                    If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OkState Then
+                    If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return state
                     End If
@@ -419,7 +419,7 @@ Friend Class AU1x8111
             My.Component.TestComplete.CloseWorkingFile(Paths("File_DestinationName_1"), Paths)
 
             state = My.Component.TestComplete.CloseOtherFiles
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OkState Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return state
             End If
@@ -429,7 +429,7 @@ Friend Class AU1x8111
             My.Component.TestComplete.RestoreParamUser(userParameters)
 
             state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OkState Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return state
             End If
@@ -492,7 +492,7 @@ Friend Class AU1x8111
             End If
 
             TraceHelp.FinTrace(Me.GetType.ToString, "DateEmpty", "Ok")
-            Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OkState)
+            Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
         Catch ex As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "DateEmpty")

@@ -85,12 +85,12 @@ Friend Class AU1x8112
 
         Dim readyState As AssignedUnit.ReadyState
 
-        Tools.DebutTrace(Me.GetType().ToString(), "PreInit")
+        Tools.TraceHelp.DebutTrace(Me.GetType().ToString(), "PreInit")
 
         Try
 
-            readyState = My.Component.PreInit.initAU(Resources) : If (readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then Return readyState
-            readyState = My.Component.PreInit.IsValidApplication() : If (readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then Tools.FinTrace(Me.GetType().ToString(), "PreInit") : Return readyState
+            readyState = My.Component.PreInit.initAU(Resources) : If (readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then Return readyState
+            readyState = My.Component.PreInit.IsValidApplication() : If (readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit") : Return readyState
             ' The working folder is emptied before any user setting is saved. This way Init
             ' copies the practice file into a clean folder.
             common.emptyTheFolder(Paths.WorkingFolder)
@@ -101,16 +101,16 @@ Friend Class AU1x8112
             My.Component.PreInit.SaveParamUser(userParameters)
             My.Component.PreInit.FinalTasks(userParameters)
         Catch ex As WindowsApplicationException
-            Tools.FinTrace(Me.GetType().ToString(), "PreInit")
+            Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
             Throw
         Catch ex As Exception
             Dim exc As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " + Me.GetType().ToString(), ex) With {.ErrorNumber = CInt(enuExceptionNumber.AU1x8112_preinit_error)}
             Trace.TraceError("Error : " + exc.ToString())
-            Tools.FinTrace(Me.GetType().ToString(), "PreInit")
+            Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
             Throw exc
         End Try
 
-        Tools.FinTrace(Me.GetType().ToString(), "PreInit")
+        Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
 
         Return MyBase.PreInit()
 
@@ -121,13 +121,13 @@ Friend Class AU1x8112
 
         Dim readyState As AssignedUnit.ReadyState
 
-        Tools.DebutTrace(Me.GetType().ToString(), "Init")
+        Tools.TraceHelp.DebutTrace(Me.GetType().ToString(), "Init")
 
         Dim fis As pluginComponent.FileInfos
 
         Try
 
-            readyState = My.Component.Init.CommonTasks(My.Component.Resources.AuResources) : If (readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then Tools.FinTrace(Me.GetType().ToString(), "Init") : Return readyState
+            readyState = My.Component.Init.CommonTasks(My.Component.Resources.AuResources) : If (readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Init") : Return readyState
             Dim fos As pluginComponent.FolderInfos
 
             fos = New pluginComponent.FolderInfos With { _
@@ -142,19 +142,19 @@ Friend Class AU1x8112
             My.Component.Init.FinalTasks()
 
         Catch ex As WindowsApplicationException
-            Tools.FinTrace(Me.GetType().ToString(), "Init")
+            Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
             Throw
         Catch ex As Exception
             Dim exc As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString(), ex) With {.ErrorNumber = CInt(enuExceptionNumber.AU1x8112_init_error)}
             Trace.TraceError("Error : " & exc.ToString())
-            Tools.FinTrace(Me.GetType().ToString(), "Init")
+            Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
             Throw exc
         Finally
             ' This only drops the local reference, whether or not the copy succeeded.
             fis = Nothing
         End Try
 
-        Tools.FinTrace(Me.GetType().ToString(), "Init")
+        Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
 
         Return MyBase.Init()
 
@@ -164,11 +164,11 @@ Friend Class AU1x8112
 
         Dim readyState As AssignedUnit.ReadyState
 
-        Tools.DebutTrace(Me.GetType().ToString(), "InitComplete")
+        Tools.TraceHelp.DebutTrace(Me.GetType().ToString(), "InitComplete")
 
         Try
 
-            readyState = My.Component.InitComplete.CommonTasks() : If (readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then Tools.FinTrace(Me.GetType().ToString(), "InitComplete") : Return readyState
+            readyState = My.Component.InitComplete.CommonTasks() : If (readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete") : Return readyState
             ' Selects the table in the navigation pane, then opens it in datasheet view for
             ' editing. This is the datasheet that Test later reads as the active one.
             My.Component.ApplicationManager.Application.DoCmd.SelectObject(acc.AcObjectType.acTable, My.Component.Resources.AuResources.GetStringValue("Var_Table"), True)
@@ -181,19 +181,19 @@ Friend Class AU1x8112
             ' PreTest.
             countRecord = My.Component.ApplicationManager.Application.CurrentDb().TableDefs.Item(My.Component.Resources.AuResources.GetStringValue("Var_Table")).RecordCount
 
-            readyState = My.Component.InitComplete.FinalTasks() : If (readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then Tools.FinTrace(Me.GetType().ToString(), "InitComplete") : Return readyState
+            readyState = My.Component.InitComplete.FinalTasks() : If (readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete") : Return readyState
 
         Catch ex As WindowsApplicationException
-            Tools.FinTrace(Me.GetType().ToString(), "InitComplete")
+            Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
             Throw
         Catch ex As Exception
             Dim exc As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString(), ex) With {.ErrorNumber = CInt(enuExceptionNumber.AU1x8112_initcomplete_error)}
             Trace.TraceError("Error : " & exc.ToString())
-            Tools.FinTrace(Me.GetType().ToString(), "InitComplete")
+            Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
             Throw exc
         End Try
 
-        Tools.FinTrace(Me.GetType().ToString(), "InitComplete")
+        Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
 
         Return MyBase.InitComplete()
 
@@ -203,43 +203,43 @@ Friend Class AU1x8112
 
         Dim readyState As AssignedUnit.ReadyState
 
-        Tools.DebutTrace(Me.GetType().ToString(), "PreTest")
+        Tools.TraceHelp.DebutTrace(Me.GetType().ToString(), "PreTest")
 
         Try
 
-            readyState = My.Component.PreTest.CommonTasks() : If (readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then Tools.FinTrace(Me.GetType().ToString(), "PreTest") : Return readyState
+            readyState = My.Component.PreTest.CommonTasks() : If (readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest") : Return readyState
             My.Component.ApplicationManager.Activate()
             ' These checks run in a fixed order, and the first one that is not Ready returns
             ' at once. Together they make sure the active datasheet is Var_Table in datasheet
             ' view and not in edit mode. Test relies on that when it reads
             ' Screen.ActiveDatasheet.
-            readyState = My.Component.PreTest.IsDatabaseOpened(Me.Paths.Item("File_DestinationName_1"), Me.Paths) : If (readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then Tools.FinTrace(Me.GetType().ToString(), "PreTest") : Return readyState
-            readyState = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Table"), acc.AcObjectType.acTable) : If (readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then Tools.FinTrace(Me.GetType().ToString(), "PreTest") : Return readyState
-            readyState = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("Var_Table"), acc.AcObjectType.acTable) : If (readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then Tools.FinTrace(Me.GetType().ToString(), "PreTest") : Return readyState
-            readyState = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("Var_Table"), acc.AcObjectType.acTable) : If (readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then Tools.FinTrace(Me.GetType().ToString(), "PreTest") : Return readyState
-            readyState = My.Component.PreTest.IsInEditMode(False) : If (readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then Tools.FinTrace(Me.GetType().ToString(), "PreTest") : Return readyState
-            readyState = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Table"), acc.AcObjectType.acTable) : If (readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then Tools.FinTrace(Me.GetType().ToString(), "PreTest") : Return readyState
-            readyState = My.Component.PreTest.isTableViewOk(My.Component.Resources.AuResources.GetStringValue("Var_Table"), acc.AcCurrentView.acCurViewDatasheet) : If (readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then Tools.FinTrace(Me.GetType().ToString(), "PreTest") : Return readyState
+            readyState = My.Component.PreTest.IsDatabaseOpened(Me.Paths.Item("File_DestinationName_1"), Me.Paths) : If (readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest") : Return readyState
+            readyState = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Table"), acc.AcObjectType.acTable) : If (readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest") : Return readyState
+            readyState = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("Var_Table"), acc.AcObjectType.acTable) : If (readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest") : Return readyState
+            readyState = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("Var_Table"), acc.AcObjectType.acTable) : If (readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest") : Return readyState
+            readyState = My.Component.PreTest.IsInEditMode(False) : If (readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest") : Return readyState
+            readyState = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Table"), acc.AcObjectType.acTable) : If (readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest") : Return readyState
+            readyState = My.Component.PreTest.isTableViewOk(My.Component.Resources.AuResources.GetStringValue("Var_Table"), acc.AcCurrentView.acCurViewDatasheet) : If (readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest") : Return readyState
             ' Compares against the field list and record count captured in InitComplete. A
             ' learner who added, removed or renamed fields or rows is stopped here before
             ' scoring.
-            readyState = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("Var_Table"), initFieldTable) : If (readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then Tools.FinTrace(Me.GetType().ToString(), "PreTest") : Return readyState
-            readyState = My.Component.PreTest.CountRecord(My.Component.Resources.AuResources.GetStringValue("Var_Table"), countRecord) : If (readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then Tools.FinTrace(Me.GetType().ToString(), "PreTest") : Return readyState
+            readyState = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("Var_Table"), initFieldTable) : If (readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest") : Return readyState
+            readyState = My.Component.PreTest.CountRecord(My.Component.Resources.AuResources.GetStringValue("Var_Table"), countRecord) : If (readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest") : Return readyState
             ' The town check runs after the table, view, field and record-count checks. So it
             ' only counts rows once the table is known to be intact.
-            readyState = FindTown() : If (readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then Tools.FinTrace(Me.GetType().ToString(), "PreTest") : Return readyState
-            readyState = My.Component.PreTest.FinalTasks() : If (readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then Tools.FinTrace(Me.GetType().ToString(), "PreTest") : Return readyState
+            readyState = FindTown() : If (readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest") : Return readyState
+            readyState = My.Component.PreTest.FinalTasks() : If (readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest") : Return readyState
         Catch ex As WindowsApplicationException
-            Tools.FinTrace(Me.GetType().ToString(), "PreTest")
+            Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
             Throw
         Catch ex As Exception
             Dim exc As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType().ToString(), ex) With {.ErrorNumber = CInt(enuExceptionNumber.AU1x8112_pretest_error)}
             Trace.TraceError("Error : " & exc.ToString())
-            Tools.FinTrace(Me.GetType().ToString(), "PreTest")
+            Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
             Throw exc
         End Try
 
-        Tools.FinTrace(Me.GetType().ToString(), "PreTest")
+        Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
 
         Return MyBase.PreTest()
 
@@ -251,7 +251,7 @@ Friend Class AU1x8112
         Dim strVille As String = String.Empty
         result = New AssignedUnit.Result
 
-        Tools.DebutTrace(Me.GetType().ToString(), "Test")
+        Tools.TraceHelp.DebutTrace(Me.GetType().ToString(), "Test")
 
         'VERIFICATION QUE NE SOIT PAS FILTRE
         Try
@@ -269,16 +269,16 @@ Friend Class AU1x8112
             ' AssignedUnit.Result.
             If DirectCast(My.Component.ApplicationManager.Application.Screen.ActiveDatasheet, acc._Form3).FilterOn = False OrElse filter.IndexOf(strVille) = -1 Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
-                Tools.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_SRF")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_SRF")
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
 
             ' SI LE FILTRE EST DIFFERENT DE LA RECHERCHE BREVE
             If filter.IndexOf(strVille & "=" & """" & My.Component.Resources.AuResources.GetStringValue("Var_Ville") & """") = -1 Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
-                Tools.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' The filter must equal the expected expression exactly, with nothing else. For
@@ -288,25 +288,25 @@ Friend Class AU1x8112
             ' fails here with reply C.
             If filter.ToString <> strVille & "=" & """" & My.Component.Resources.AuResources.GetStringValue("Var_Ville") & """" & ")" Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
-                Tools.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_C")
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             result.Score = 100
             result.Message = My.Component.Resources.AuResources.HtmlWellDone
 
         Catch ex As WindowsApplicationException
-            Tools.FinTrace(Me.GetType().ToString(), "Test")
+            Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Test")
             Throw
         Catch ex As Exception
             Dim exc As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType().ToString(), ex) With {.ErrorNumber = CInt(enuExceptionNumber.AU1x8112_test_error)}
             Trace.TraceError("Error : " & exc.ToString())
-            Tools.FinTrace(Me.GetType().ToString(), "Test")
+            Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Test")
             Throw exc
         End Try
 
-        Tools.FinTrace(Me.GetType().ToString(), "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -314,39 +314,39 @@ Friend Class AU1x8112
 
         Dim readyState As AssignedUnit.ReadyState
 
-        Tools.DebutTrace(Me.GetType().ToString(), "TestComplete")
+        Tools.TraceHelp.DebutTrace(Me.GetType().ToString(), "TestComplete")
 
         Try
 
             readyState = My.Component.TestComplete.CommonTasks()
-            If (readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 ' In the Prudent state, files in the working folder are closed first. If that
                 ' close fails, its state is returned instead of the Prudent one.
-                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Prudent Then
+                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim closeState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
-                    If (closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then Tools.FinTrace(Me.GetType().ToString(), "TestComplete") : Return closeState
+                    If (closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete") : Return closeState
                 End If
-                Tools.FinTrace(Me.GetType().ToString(), "TestComplete") : Return readyState
+                Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete") : Return readyState
             End If
             ' The database settings are restored before the working file is closed, and user
             ' settings are restored only after the other files are closed.
             My.Component.TestComplete.RestoreParamDatabase(userParameters)
             My.Component.TestComplete.CloseWorkingFile(Me.Paths.Item("File_DestinationName_1"), Me.Paths)
-            readyState = My.Component.TestComplete.CloseOtherFiles() : If (readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then Tools.FinTrace(Me.GetType().ToString(), "TestComplete") : Return readyState
+            readyState = My.Component.TestComplete.CloseOtherFiles() : If (readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete") : Return readyState
             My.Component.TestComplete.RestoreParamUser(userParameters)
-            readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder) : If (readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then Tools.FinTrace(Me.GetType().ToString(), "TestComplete") : Return readyState
+            readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder) : If (readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete") : Return readyState
             My.Component.TestComplete.finalTasks(Me.Paths.WorkingFolder)
         Catch ex As WindowsApplicationException
-            Tools.FinTrace(Me.GetType().ToString(), "TestComplete")
+            Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
             Throw
         Catch ex As Exception
             Dim exc As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType().ToString(), ex) With {.ErrorNumber = CInt(enuExceptionNumber.AU1x8112_testcomplete_error)}
             Trace.TraceError("Error : " & exc.ToString())
-            Tools.FinTrace(Me.GetType().ToString(), "TestComplete")
+            Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
             Throw exc
         End Try
 
-        Tools.FinTrace(Me.GetType().ToString(), "TestComplete")
+        Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
 
         Return MyBase.TestComplete()
 
@@ -364,7 +364,7 @@ Friend Class AU1x8112
         Dim strSearch As String = String.Empty
         Dim count As Integer = 0
 
-        Tools.DebutTrace(Me.GetType().ToString(), "FindTown")
+        Tools.TraceHelp.DebutTrace(Me.GetType().ToString(), "FindTown")
 
         Try
             ' A snapshot recordset reads the table without locking the learner's open
@@ -389,19 +389,19 @@ Friend Class AU1x8112
                 mess.Title = My.Component.Resources.AuResources.GetStringValue("MessageBox_Title_Warning")
                 mess.Buttons = MessageBoxButtons.OK
                 mess.Icon = MessageBoxIcon.Exclamation
-                Tools.FinTrace(Me.GetType().ToString(), "FindTown", "ShowDialogAndStartAgain")
+                Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "FindTown", "ShowDialogAndStartAgain")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, mess)
             End If
-            Tools.FinTrace(Me.GetType().ToString(), "FindTown", "Ok")
-            Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+            Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "FindTown", "Ok")
+            Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
         Catch ex As WindowsApplicationException
-            Tools.FinTrace(Me.GetType().ToString(), "FindTown")
+            Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "FindTown")
             Throw
         Catch ex As Exception
             Dim exc As New WindowsApplicationException("Une erreur est survenue durant la fonction Findtown du point 112", ex) With {.ErrorNumber = CInt(enuExceptionNumber.AU1x8112_FindTown)}
             Trace.TraceError("Error : " & exc.ToString())
-            Tools.FinTrace(Me.GetType().ToString(), "FindTown")
+            Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "FindTown")
             Throw exc
         Finally
             rs = Nothing

@@ -70,12 +70,12 @@ Friend Class AU1x8113
             result = My.Component.PreInit.initAU(Resources)
             ' Each phase returns the first non-Ok ReadyState unchanged and skips the rest of its
             ' steps. The base method is called only when every step passes.
-            If (result.ReadyState <> AssignedUnit.ReadyState.enuReadyState.ReadyStateOk) Then
+            If (result.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok) Then
                 Return result
             End If
 
             result = My.Component.PreInit.IsValidApplication()
-            If (result.ReadyState <> AssignedUnit.ReadyState.enuReadyState.ReadyStateOk) Then
+            If (result.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, System.Reflection.MethodInfo.GetCurrentMethod.Name)
                 Return result
             End If
@@ -116,7 +116,7 @@ Friend Class AU1x8113
             'copy des fichiers de base dans le repertoire des fichiers en cours de manipulation
             'ouverture d'access
             result = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
-            If result.ReadyState <> AssignedUnit.ReadyState.enuReadyState.ReadyStateOk Then
+            If result.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, System.Reflection.MethodInfo.GetCurrentMethod.Name)
                 Return result
             End If
@@ -160,7 +160,7 @@ Friend Class AU1x8113
             ''code à la fin de l'initialisation du plugin
             '' si on a besoin de travailler de facon plus fine sur le modele
             result = My.Component.InitComplete.CommonTasks()
-            If result.ReadyState <> AssignedUnit.ReadyState.enuReadyState.ReadyStateOk Then
+            If result.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, System.Reflection.MethodInfo.GetCurrentMethod.Name)
                 Return result
             End If
@@ -177,7 +177,7 @@ Friend Class AU1x8113
             My.Component.ApplicationManager.Application.Screen.ActiveDatasheet.FilterOn = True
 
             result = My.Component.InitComplete.FinalTasks()
-            If (result.ReadyState <> AssignedUnit.ReadyState.enuReadyState.ReadyStateOk) Then
+            If (result.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, System.Reflection.MethodInfo.GetCurrentMethod.Name)
                 Return result
             End If
@@ -211,7 +211,7 @@ Friend Class AU1x8113
         Try
             result = My.Component.PreTest.CommonTasks()
 
-            If result.ReadyState <> AssignedUnit.ReadyState.enuReadyState.ReadyStateOk Then
+            If result.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, System.Reflection.MethodInfo.GetCurrentMethod.Name)
                 Return result
             End If
@@ -219,60 +219,60 @@ Friend Class AU1x8113
             My.Component.ApplicationManager.Activate()
 
             result = My.Component.PreTest.IsDatabaseOpened(Paths("File_DestinationName_1"), Paths)
-            If (result.ReadyState <> AssignedUnit.ReadyState.enuReadyState.ReadyStateOk) Then
+            If (result.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, System.Reflection.MethodInfo.GetCurrentMethod.Name)
                 Return result
             End If
 
 
             result = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If (result.ReadyState <> AssignedUnit.ReadyState.enuReadyState.ReadyStateOk) Then
+            If (result.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, System.Reflection.MethodInfo.GetCurrentMethod.Name)
                 Return result
             End If
 
             result = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If (result.ReadyState <> AssignedUnit.ReadyState.enuReadyState.ReadyStateOk) Then
+            If (result.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, System.Reflection.MethodInfo.GetCurrentMethod.Name)
                 Return result
             End If
 
             result = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If (result.ReadyState <> AssignedUnit.ReadyState.enuReadyState.ReadyStateOk) Then
+            If (result.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, System.Reflection.MethodInfo.GetCurrentMethod.Name)
                 Return result
             End If
 
             'verif mode edit
             result = My.Component.PreTest.IsInEditMode(False)
-            If (result.ReadyState <> AssignedUnit.ReadyState.enuReadyState.ReadyStateOk) Then
+            If (result.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, System.Reflection.MethodInfo.GetCurrentMethod.Name)
                 Return result
             End If
 
             result = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If (result.ReadyState <> AssignedUnit.ReadyState.enuReadyState.ReadyStateOk) Then
+            If (result.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, System.Reflection.MethodInfo.GetCurrentMethod.Name)
                 Return result
             End If
 
             'verif vue datashet
             result = My.Component.PreTest.isTableViewOk(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcCurrentView.acCurViewDatasheet)
-            If (result.ReadyState <> AssignedUnit.ReadyState.enuReadyState.ReadyStateOk) Then
+            If (result.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, System.Reflection.MethodInfo.GetCurrentMethod.Name)
                 Return result
             End If
 
             'verif structure table
             result = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Me.initFieldTable)
-            If result.ReadyState <> AssignedUnit.ReadyState.enuReadyState.ReadyStateOk Then
+            If result.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, System.Reflection.MethodInfo.GetCurrentMethod.Name)
                 Return result
             End If
 
             'verif nb enregistrement
             result = My.Component.PreTest.CountRecord(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Me.countRecord)
-            If (result.ReadyState <> AssignedUnit.ReadyState.enuReadyState.ReadyStateOk) Then
+            If (result.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, System.Reflection.MethodInfo.GetCurrentMethod.Name)
                 Return result
             End If
@@ -280,14 +280,14 @@ Friend Class AU1x8113
             'verif si le nombre de occurence de VILLE et TITLE 
             'n'est pas le meme que le nombre d"elment renvoyé par le filtre
             result = FindTownTitle()
-            If result.ReadyState <> AssignedUnit.ReadyState.enuReadyState.ReadyStateOk Then
+            If result.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, System.Reflection.MethodInfo.GetCurrentMethod.Name)
                 Return result
             End If
 
 
             result = My.Component.PreTest.FinalTasks()
-            If result.ReadyState <> AssignedUnit.ReadyState.enuReadyState.ReadyStateOk Then
+            If result.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, System.Reflection.MethodInfo.GetCurrentMethod.Name)
                 Return result
             End If
@@ -312,10 +312,10 @@ Friend Class AU1x8113
     ''' Grades the active datasheet filter. It returns ReadyStateOk for both right and wrong answers
     ''' and reports the outcome through result.
     ''' </summary>
-    Public Overrides Function Test(ByRef result As Interfaces.AssignedUnit.Result) As AssignedUnit.ReadyState
+    Public Overrides Function Test(ByRef result As Client.Plugin.Interfaces.AssignedUnit.Result) As AssignedUnit.ReadyState
         Dim filter As String = String.Empty
         Dim filterInverse As String = String.Empty
-        result = New Interfaces.AssignedUnit.Result
+        result = New Client.Plugin.Interfaces.AssignedUnit.Result
         TraceHelp.DebutTrace(Me.GetType.ToString, System.Reflection.MethodInfo.GetCurrentMethod.Name)
         Try
             ' verifie si la table contient bien un filtre
@@ -326,21 +326,21 @@ Friend Class AU1x8113
                 ' failure found decides which message is shown.
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType.ToString, System.Reflection.MethodInfo.GetCurrentMethod.Name, "Html_Response_SRF")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.ReadyStateOk)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.Ok)
             End If
 
             ' verifie si la table contient bien un filtre Titre
             If My.Component.ApplicationManager.Application.Screen.ActiveDatasheet.Filter.Replace("[", "").Replace("]", "").IndexOf(My.Component.Resources.AuResources.GetStringValue("Var_FilterTitle") & "=" & """" & My.Component.Resources.AuResources.GetStringValue("Var_Title") & """") = -1 Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, System.Reflection.MethodInfo.GetCurrentMethod.Name, "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.ReadyStateOk)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.Ok)
             End If
 
             ' verifie si la table contient bien un filtre Ville
             If My.Component.ApplicationManager.Application.Screen.ActiveDatasheet.Filter.Replace("[", "").Replace("]", "").IndexOf(My.Component.Resources.AuResources.GetStringValue("Var_FilterVille") & """" & My.Component.Resources.AuResources.GetStringValue("Var_Ville") & """") = -1 Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString, System.Reflection.MethodInfo.GetCurrentMethod.Name, "Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.ReadyStateOk)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.Ok)
             End If
 
 
@@ -356,7 +356,7 @@ Friend Class AU1x8113
             If My.Component.ApplicationManager.Application.Screen.ActiveDatasheet.Filter.Replace("[", "").Replace("]", "").ToLower <> filter.ToLower And My.Component.ApplicationManager.Application.Screen.ActiveDatasheet.Filter.Replace("[", "").Replace("]", "").ToLower <> filterInverse.ToLower Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_D")
                 TraceHelp.FinTrace(Me.GetType.ToString, System.Reflection.MethodInfo.GetCurrentMethod.Name, "Html_Response_D")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.ReadyStateOk)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.Ok)
             End If
 
             ' Score is set only when every check above has passed.
@@ -374,7 +374,7 @@ Friend Class AU1x8113
             Throw (objNewExcep)
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, System.Reflection.MethodInfo.GetCurrentMethod.Name, "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.ReadyStateOk)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.Ok)
     End Function
 
     ''' <summary>
@@ -386,13 +386,13 @@ Friend Class AU1x8113
         Dim result As AssignedUnit.ReadyState
         Try
             result = My.Component.TestComplete.CommonTasks()
-            If result.ReadyState <> AssignedUnit.ReadyState.enuReadyState.ReadyStateOk Then
+            If result.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 ' When CommonTasks reports Nok, all files in the working folder are still closed.
                 ' A failure in that close is returned instead of the original result.
-                If (result.ReadyState = AssignedUnit.ReadyState.enuReadyState.ReadyStateNok) Then
+                If (result.ReadyState = AssignedUnit.ReadyState.enuReadyState.Ko) Then
                     ' Tente une fermeture complète de tous les fichiers
                     Dim closeResult As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
-                    If (closeResult.ReadyState <> AssignedUnit.ReadyState.enuReadyState.ReadyStateOk) Then
+                    If (closeResult.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok) Then
                         TraceHelp.FinTrace(Me.GetType.ToString, System.Reflection.MethodInfo.GetCurrentMethod.Name)
                         Return closeResult
                     End If
@@ -406,7 +406,7 @@ Friend Class AU1x8113
             My.Component.TestComplete.CloseWorkingFile(Me.Paths("File_DestinationName_1"), Me.Paths)
             'close all other files
             result = My.Component.TestComplete.CloseOtherFiles()
-            If result.ReadyState <> AssignedUnit.ReadyState.enuReadyState.ReadyStateOk Then
+            If result.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, System.Reflection.MethodInfo.GetCurrentMethod.Name)
                 Return result
             End If
@@ -415,7 +415,7 @@ Friend Class AU1x8113
             My.Component.TestComplete.RestoreParamUser(userParameters)
             ' ferme les fichiers du dossier et suppression si aucune erreur
             result = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
-            If result.ReadyState <> AssignedUnit.ReadyState.enuReadyState.ReadyStateOk Then
+            If result.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, System.Reflection.MethodInfo.GetCurrentMethod.Name)
                 Return result
             End If
@@ -486,10 +486,10 @@ Friend Class AU1x8113
                 ' A count mismatch means the table data no longer fits the exercise.
                 ' InterruptedByUser carries the warning box, and the trace labels this case
                 ' "ShowDialogAndStartAgain", so PreTest stops before the filter is graded.
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.ReadyStateInterruptedByUser, message)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.Ko, message)
             End If
             TraceHelp.FinTrace(Me.GetType.ToString, System.Reflection.MethodInfo.GetCurrentMethod.Name, "Ok")
-            Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.ReadyStateOk)
+            Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.Ok)
 
         Catch exp As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, System.Reflection.MethodInfo.GetCurrentMethod.Name)

@@ -39,11 +39,11 @@ Friend Class AU1x8115
     ''' This reads and writes the base field pioPaths, so base code that uses that field sees
     ''' the same Paths.
     ''' </summary>
-    Protected Shadows Property Paths As My.Component.Paths
+    Protected Shadows Property Paths As Component.Paths
         Get
             Return MyBase.pioPaths
         End Get
-        Set(value As My.Component.Paths)
+        Set(value As Component.Paths)
             MyBase.pioPaths = value
         End Set
     End Property
@@ -364,7 +364,7 @@ Friend Class AU1x8115
             'Initialiser les paramètres commun de l'UO
             Dim oReadyState = My.Component.TestComplete.CommonTasks()
             If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                If oReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Exception Then
+                If oReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     ' Even when CommonTasks reports Exception, files in the working folder are
                     ' still closed. A failure of that close is returned in place of the
                     ' original state.

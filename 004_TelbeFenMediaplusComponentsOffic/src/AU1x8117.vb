@@ -113,7 +113,7 @@ Friend Class AU1x8117
             Dim result As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.PreInit.initAU(resources)
 
             ' Gestion du code retour
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' Returns the failed initAU result to the caller as it is, without the later
                 ' checks.
@@ -125,7 +125,7 @@ Friend Class AU1x8117
             result = My.Component.PreInit.IsValidApplication()
 
             ' Gestion du code retour
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' Ecrire dans la trace une information indiquant la sortie de la méthode
                 FinTrace(Me.GetType().ToString(), "PreInit")
@@ -215,7 +215,7 @@ Friend Class AU1x8117
             Dim result As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
 
             ' Gestion du code retour
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' Ecrire dans la trace une information indiquant la sortie de la méthode
                 FinTrace(Me.GetType().ToString(), "Init")
@@ -315,7 +315,7 @@ Friend Class AU1x8117
             Dim result As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.InitComplete.CommonTasks()
 
             ' Gestion du code retour
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' Ecrire dans la trace une information indiquant la sortie de la méthode
                 FinTrace(Me.GetType().ToString(), "InitComplete")
@@ -331,7 +331,7 @@ Friend Class AU1x8117
             ' <tâches spécifiques de l'UA>
 
             ' Gestion du code retour
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' Ecrire dans la trace une information indiquant la sortie de la méthode
                 FinTrace(Me.GetType().ToString(), "InitComplete")
@@ -398,7 +398,7 @@ Friend Class AU1x8117
             Dim result As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks()
 
             ' Gestion du code retour
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' Ecrire dans la trace une information indiquant la sortie de la méthode
                 FinTrace(Me.GetType().ToString(), "PreTest")
@@ -413,7 +413,7 @@ Friend Class AU1x8117
             result = My.Component.PreTest.IsDatabaseOpened(Paths("File_DestinationName_1"), Paths)
 
             ' Gestion du code retour
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' Ecrire dans la trace une information indiquant la sortie de la méthode
                 FinTrace(Me.GetType().ToString(), "PreTest")
@@ -424,7 +424,7 @@ Friend Class AU1x8117
             ' -> contrôle que l'écran est en mode conception et si oui renvoi vers le mode exécution
             result = My.Component.PreTest.IsInEditMode(False)
             ' Gestion du code retour
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' Ecrire dans la trace une information indiquant la sortie de la méthode
                 FinTrace(Me.GetType().ToString(), "PreTest")
@@ -441,7 +441,7 @@ Friend Class AU1x8117
             ' <tâches spécifiques de l'UA>
 
             ' Gestion du code retour
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' Ecrire dans la trace une information indiquant la sortie de la méthode
                 FinTrace(Me.GetType().ToString(), "PreTest")
@@ -519,7 +519,7 @@ Friend Class AU1x8117
                 FinTrace(Me.GetType().ToString(), "Test", "Html_Response_SRF")
                 ' Returns here, so the trace's final "Ok" exit entry below is written only on the
                 ' success path.
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             Else
 
                 'Constitution du résultat de test positif
@@ -563,7 +563,7 @@ Friend Class AU1x8117
         FinTrace(Me.GetType().ToString(), "Test", "Ok")
 
         ' Retour
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
         ' ******************************************************************
 
@@ -589,20 +589,20 @@ Friend Class AU1x8117
             Dim result As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks()
 
             ' Gestion du code retour
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' On PartiallyOK the files in the working folder are still closed before
                 ' returning. Any other non-OK result returns at once without closing them. In both
                 ' cases the database and user settings are not restored, because those steps come
                 ' later.
-                If result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.PartiallyOK Then
+                If result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     ' -> fermeture des fichiers ouverts (Bloc lié à un anachronisme instruction précéde un pb concernant l'application Word lorsque l'on utilise l'instruction version)
 
                     ' -> fermeture des fichiers ouverts
                     Dim resultDialogBox As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
 
                     ' Gestion du code retour
-                    If resultDialogBox.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+                    If resultDialogBox.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                         ' Ecrire dans la trace une information indiquant la sortie de la méthode
                         FinTrace(Me.GetType().ToString(), "TestComplete")
@@ -629,7 +629,7 @@ Friend Class AU1x8117
             ' -> fermeture des autres fichiers de la suite (au cas où il resterait des fichiers ouverts
             result = My.Component.TestComplete.CloseOtherFiles()
             ' Gestion du code retour
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' Ecrire dans la trace une information indiquant la sortie de la méthode
                 FinTrace(Me.GetType().ToString(), "TestComplete")
@@ -646,7 +646,7 @@ Friend Class AU1x8117
             result = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
 
             ' Gestion du code retour
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' Ecrire dans la trace une information indiquant la sortie de la méthode
                 FinTrace(Me.GetType().ToString(), "TestComplete")

@@ -71,12 +71,12 @@ Class AU1x8201
             Dim preInitState As Client.Plugin.Base.AssignedUnit.ReadyState
 
             preInitState = My.Component.PreInit.initAU(Me.Resources)
-            If preInitState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If preInitState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return preInitState
             End If
 
             preInitState = My.Component.PreInit.IsValidApplication()
-            If preInitState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If preInitState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return preInitState
             End If
@@ -122,7 +122,7 @@ Class AU1x8201
         Try
             ' Execute the common init actions. 
             Dim initState = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
-            If initState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If initState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return initState
             End If
@@ -171,7 +171,7 @@ Class AU1x8201
 
         Try
             Dim initCompleteState = My.Component.InitComplete.CommonTasks()
-            If initCompleteState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If initCompleteState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return initCompleteState
             End If
@@ -181,7 +181,7 @@ Class AU1x8201
             My.Component.ApplicationManager.Application.DoCmd.SelectObject(Microsoft.Office.Interop.Access.AcObjectType.acTable, My.Component.Resources.AuResources.GetStringValue("var_TableSelected"), True)
 
             initCompleteState = My.Component.InitComplete.FinalTasks()
-            If initCompleteState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If initCompleteState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return initCompleteState
             End If
@@ -210,7 +210,7 @@ Class AU1x8201
 
         Try
             Dim preTestState = My.Component.PreTest.CommonTasks()
-            If preTestState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If preTestState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return preTestState
             End If
@@ -219,13 +219,13 @@ Class AU1x8201
             My.Component.ApplicationManager.Activate()
 
             preTestState = My.Component.PreTest.IsDatabaseOpened(Me.Paths("File_DestinationName_1"), Me.Paths)
-            If preTestState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If preTestState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return preTestState
             End If
 
             preTestState = My.Component.PreTest.IsInEditMode(False)
-            If preTestState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If preTestState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return preTestState
             End If
@@ -234,14 +234,14 @@ Class AU1x8201
             ' blocked here; Test reports it with its own message.
             If Tools.Common.getObjectInCurrentDb(My.Component.Resources.AuResources.GetStringValue("var_tableCommandes_Name"), Microsoft.Office.Interop.Access.AcObjectType.acTable) IsNot Nothing Then
                 preTestState = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("var_tableCommandes_Name"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-                If preTestState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                If preTestState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                     Return preTestState
                 End If
             End If
 
             preTestState = My.Component.PreTest.FinalTasks()
-            If preTestState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If preTestState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return preTestState
             End If
@@ -281,7 +281,7 @@ Class AU1x8201
             If Tools.Common.getObjectInCurrentDb(My.Component.Resources.AuResources.GetStringValue("var_tableCommandes_Name"), Microsoft.Office.Interop.Access.AcObjectType.acTable) Is Nothing Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ordersTable = My.Component.ApplicationManager.Application.CurrentDb().TableDefs.Item(My.Component.Resources.AuResources.GetStringValue("var_tableCommandes_Name"))
@@ -291,7 +291,7 @@ Class AU1x8201
             If ordersTable.Fields.Count <> 2 Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             For Each currentField As Field In ordersTable.Fields
@@ -303,7 +303,7 @@ Class AU1x8201
             If Not FieldNames.Contains(My.Component.Resources.AuResources.GetStringValue("var_FieldNumCom_Name").ToLower) Or Not FieldNames.Contains(My.Component.Resources.AuResources.GetStringValue("var_FieldDateCom_Name").ToLower) Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             Dim AddFieldNumCom As Field
@@ -326,7 +326,7 @@ Class AU1x8201
                         AddFieldDateCom.Type <> DataTypeEnum.dbDate Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_D")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             For Each currentIndex As Index In ordersTable.Indexes
@@ -341,7 +341,7 @@ Class AU1x8201
             If findIndexes.Count <> 1 Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_E")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_E")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             Dim listIndexFields As IndexFields = findIndexes.Item(0).Fields
@@ -352,7 +352,7 @@ Class AU1x8201
             If listIndexFields.Count <> 1 OrElse CType(listIndexFields.Item(0), Field).Name.ToLower <> My.Component.Resources.AuResources.GetStringValue("var_FieldNumCom_Name").ToLower Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_E")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_E")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' This is the only place a score is set.
@@ -371,7 +371,7 @@ Class AU1x8201
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     ''' <summary>
@@ -391,14 +391,14 @@ Class AU1x8201
         Try
             Dim testCompleteState As Client.Plugin.Base.AssignedUnit.ReadyState
             testCompleteState = My.Component.TestComplete.CommonTasks()
-            If testCompleteState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If testCompleteState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' When the common tasks report Error, the unit still tries to close the files in
                 ' the working folder. If that closing fails, its state is returned in place of the
                 ' original error.
-                If testCompleteState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Error Then
+                If testCompleteState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim closeFiles As Client.Plugin.Base.AssignedUnit.ReadyState
                     closeFiles = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
-                    If closeFiles.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                    If closeFiles.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return closeFiles
                     End If
@@ -416,7 +416,7 @@ Class AU1x8201
 
             ' Close all the opened files
             testCompleteState = My.Component.TestComplete.CloseOtherFiles()
-            If testCompleteState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If testCompleteState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return testCompleteState
             End If
@@ -426,7 +426,7 @@ Class AU1x8201
             ' This second pass over the working folder runs after the user settings are restored.
             ' If it does not report Ready, finalTasks is skipped.
             testCompleteState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
-            If testCompleteState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If testCompleteState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return testCompleteState
             End If

@@ -58,10 +58,10 @@ Friend Class AU1x8209
         Try
             Dim r As AssignedUnit.ReadyState
             r = My.Component.PreInit.initAU(Resources)
-            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.rsReady Then Return r
+            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return r
 
             r = My.Component.PreInit.IsValidApplication
-            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.rsReady Then
+            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(MyBase.GetType.ToString, "PreInit")
                 Return r
             End If
@@ -111,7 +111,7 @@ Friend Class AU1x8209
         Try
 
             r = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
-            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.rsReady Then
+            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(MyBase.GetType.ToString, "Init")
                 Return r
             End If
@@ -159,7 +159,7 @@ Friend Class AU1x8209
             '   Taches communes
 
             r = My.Component.InitComplete.CommonTasks()
-            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.rsReady Then
+            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(MyBase.GetType.ToString, "InitComplete")
                 Return r
             End If
@@ -192,7 +192,7 @@ Friend Class AU1x8209
 
             '   Taches finales  propres à chaque Unité assignée
             r = My.Component.InitComplete.FinalTasks()
-            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.rsReady Then
+            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(MyBase.GetType.ToString, "InitComplete")
                 Return r
             End If
@@ -219,7 +219,7 @@ Friend Class AU1x8209
             '   Taches communes
             Dim r As AssignedUnit.ReadyState
             r = My.Component.PreTest.CommonTasks()
-            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.rsReady Then
+            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(MyBase.GetType.ToString, "PreTest")
                 Return r
             End If
@@ -228,7 +228,7 @@ Friend Class AU1x8209
             ' still the one open.
             My.Component.ApplicationManager.Activate()
             r = My.Component.PreTest.IsDatabaseOpened(Paths("File_DestinationName_1"), Paths)
-            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.rsReady Then
+            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(MyBase.GetType.ToString, "PreTest")
                 Return r
             End If
@@ -240,43 +240,43 @@ Friend Class AU1x8209
             ' Each table's existence is checked before any of its fields or keys are read, so
             ' a deleted table is reported as missing. The first failing check decides the
             ' returned state, and the rest are skipped.
-            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.rsReady Then
+            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(MyBase.GetType.ToString, "PreTest")
                 Return r
             End If
             r = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.rsReady Then
+            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(MyBase.GetType.ToString, "PreTest")
                 Return r
             End If
             r = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("var_tableLignesCommandes_Name"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.rsReady Then
+            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(MyBase.GetType.ToString, "PreTest")
                 Return r
             End If
 
             'Check if Database is in edit mode
             r = My.Component.PreTest.IsInEditMode(False)
-            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.rsReady Then
+            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(MyBase.GetType.ToString, "PreTest")
                 Return r
             End If
 
             'Check if Database respect requiered conditions
             r = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.rsReady Then
+            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(MyBase.GetType.ToString, "PreTest")
                 Return r
             End If
 
             r = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("var_tableCommandes_Name"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.rsReady Then
+            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(MyBase.GetType.ToString, "PreTest")
                 Return r
             End If
 
             r = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("var_tableLignesCommandes_Name"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.rsReady Then
+            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(MyBase.GetType.ToString, "PreTest")
                 Return r
             End If
@@ -285,25 +285,25 @@ Friend Class AU1x8209
 
             r = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("var_tableCommandes_Name"), InitFieldTableCommandes)
             ' Each table's current fields are compared with the list captured in InitComplete.
-            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.rsReady Then
+            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(MyBase.GetType.ToString, "PreTest")
                 Return r
             End If
 
             r = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), InitFieldTableClients)
-            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.rsReady Then
+            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(MyBase.GetType.ToString, "PreTest")
                 Return r
             End If
 
             r = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("var_tableCommandes_Name"), InitFieldTableCommandes)
-            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.rsReady Then
+            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(MyBase.GetType.ToString, "PreTest")
                 Return r
             End If
 
             r = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("var_tableLignesCommandes_Name"), InitFieldTableLignesCommandes)
-            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.rsReady Then
+            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(MyBase.GetType.ToString, "PreTest")
                 Return r
             End If
@@ -312,19 +312,19 @@ Friend Class AU1x8209
             r = My.Component.PreTest.IsValidPrimaryKey(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), ListClientsFieldIndexInit)
             ' Each table's primary key is validated against the key fields recorded in
             ' InitComplete.
-            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.rsReady Then
+            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(MyBase.GetType.ToString, "PreTest")
                 Return r
             End If
 
             r = My.Component.PreTest.IsValidPrimaryKey(My.Component.Resources.AuResources.GetStringValue("var_tableCommandes_Name"), ListCommandesFieldIndexInit)
-            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.rsReady Then
+            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(MyBase.GetType.ToString, "PreTest")
                 Return r
             End If
 
             r = My.Component.PreTest.IsValidPrimaryKey(My.Component.Resources.AuResources.GetStringValue("var_tableLignesCommandes_Name"), ListLignesCommandesFieldIndexInit)
-            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.rsReady Then
+            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(MyBase.GetType.ToString, "PreTest")
                 Return r
             End If
@@ -332,7 +332,7 @@ Friend Class AU1x8209
 
             '   Taches finales propres à chaque Unité assignée
             r = My.Component.PreTest.FinalTasks()
-            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.rsReady Then
+            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(MyBase.GetType.ToString, "PreTest")
                 Return r
             End If
@@ -372,11 +372,11 @@ Friend Class AU1x8209
             If My.Component.ApplicationManager.Application.CurrentDb.Relations.Count = Me.Resources.GetStringValue("var_CountRelations") Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(MyBase.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.rsReady)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             ElseIf My.Component.ApplicationManager.Application.CurrentDb.Relations.Count > Me.Resources.GetStringValue("var_CountRelations") + 2 Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_F")
                 TraceHelp.FinTrace(MyBase.GetType.ToString, "Test", "Html_Response_F")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.rsReady)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'Check if Database tables respect requiered conditions
@@ -396,12 +396,12 @@ Friend Class AU1x8209
             If relationDate1 Is Nothing Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(MyBase.GetType.ToString, "Test", "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.rsReady)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             If relationDate2 Is Nothing Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(MyBase.GetType.ToString, "Test", "Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.rsReady)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             ' The Attributes value must equal one of four values exactly. These are 0
             ' (enforced, no cascades), 256 (cascade update), 4096 (cascade delete) and 4352
@@ -410,14 +410,14 @@ Friend Class AU1x8209
             If relationDate1.Attributes <> 0 And relationDate1.Attributes <> 256 And relationDate1.Attributes <> 4352 And relationDate1.Attributes <> 4096 Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_D")
                 TraceHelp.FinTrace(MyBase.GetType.ToString, "Test", "Html_Response_D")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.rsReady)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             ' The second relation gets the same rule as the first. It is checked only after
             ' the first has passed, so its message appears only in that case.
             If relationDate2.Attributes <> 0 And relationDate2.Attributes <> 256 And relationDate2.Attributes <> 4352 And relationDate2.Attributes <> 4096 Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_E")
                 TraceHelp.FinTrace(MyBase.GetType.ToString, "Test", "Html_Response_E")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.rsReady)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             '   Taches finales  propres à chaque Unité assignée
@@ -436,7 +436,7 @@ Friend Class AU1x8209
             Throw myex
         End Try
         TraceHelp.FinTrace(MyBase.GetType.ToString, "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.rsReady)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     ''' <summary>
@@ -448,13 +448,13 @@ Friend Class AU1x8209
             '   Taches communes
             Dim r As AssignedUnit.ReadyState
             r = My.Component.TestComplete.CommonTasks()
-            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.rsReady Then
+            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Even when parameters are missing, the files in the working folder are still
                 ' closed before returning. A failure while closing takes precedence over the
                 ' missing-parameters state.
-                If r.ReadyState = AssignedUnit.ReadyState.EnuReadyState.rsMissingParameters Then
+                If r.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim v As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-                    If v.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.rsReady Then
+                    If v.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(MyBase.GetType.ToString, "TestComplete")
                         Return v
                     End If
@@ -474,7 +474,7 @@ Friend Class AU1x8209
             ' The database parameters are restored while the working file is still open.
             ' Closing it afterwards is what makes them stick. The user parameters are restored
             ' only after the other files have been closed.
-            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.rsReady Then
+            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(MyBase.GetType.ToString, "TestComplete")
                 Return r
             End If
@@ -482,7 +482,7 @@ Friend Class AU1x8209
             My.Component.TestComplete.RestoreParamUser(userParameters)
             ' Every file left open in the working folder is closed before the final tasks run.
             r = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.rsReady Then
+            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(MyBase.GetType.ToString, "TestComplete")
                 Return r
             End If

@@ -62,12 +62,12 @@ Friend Class AU1x8210
             Dim RdyState As Plugin.Base.AssignedUnit.ReadyState
 
             RdyState = My.Component.PreInit.initAU(Resources)
-            If RdyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ok Then
+            If RdyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return RdyState
             End If
 
             RdyState = My.Component.PreInit.IsValidApplication
-            If RdyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ok Then
+            If RdyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return RdyState
             End If
@@ -131,7 +131,7 @@ Friend Class AU1x8210
             ' Any state other than ok stops Init before the files are copied or the database
             ' is opened.
             RdyState = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
-            If RdyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ok Then
+            If RdyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
                 Return RdyState
             End If
@@ -191,7 +191,7 @@ Friend Class AU1x8210
             Dim RdyState As Plugin.Base.AssignedUnit.ReadyState
 
             RdyState = My.Component.InitComplete.CommonTasks
-            If RdyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ok Then
+            If RdyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return RdyState
             End If
@@ -205,7 +205,7 @@ Friend Class AU1x8210
             ' run before any change the user makes to the table.
             InitFieldTable = common.getFields(My.Component.Resources.AuResources.GetStringValue("var_tableContacts_Name"), Tools.Common.paramField.name, True)
             RdyState = My.Component.InitComplete.FinalTasks
-            If RdyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ok Then
+            If RdyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return RdyState
             End If
@@ -246,7 +246,7 @@ Friend Class AU1x8210
             Dim RdyState As Plugin.Base.AssignedUnit.ReadyState
 
             RdyState = My.Component.PreTest.CommonTasks()
-            If RdyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ok Then
+            If RdyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return RdyState
             End If
@@ -258,26 +258,26 @@ Friend Class AU1x8210
             ' valid view mode, fields unchanged. The first failing state is returned and the
             ' later checks are skipped.
             RdyState = My.Component.PreTest.IsDatabaseOpened(Paths.Item("File_DestinationName_1"), Paths)
-            If RdyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ok Then
+            If RdyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return RdyState
             End If
 
             RdyState = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("var_tableContacts_Name"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
 
-            If RdyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ok Then
+            If RdyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return RdyState
             End If
 
             RdyState = My.Component.PreTest.IsInEditMode(False)
-            If RdyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ok Then
+            If RdyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return RdyState
             End If
 
             RdyState = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("var_tableContacts_Name"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If RdyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ok Then
+            If RdyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return RdyState
             End If
@@ -285,13 +285,13 @@ Friend Class AU1x8210
             ' Fails when the contacts fields no longer match the InitComplete snapshot, so the
             ' record count is only graded on an unchanged table structure.
             RdyState = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("var_tableContacts_Name"), InitFieldTable)
-            If RdyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ok Then
+            If RdyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return RdyState
             End If
 
             RdyState = My.Component.PreTest.FinalTasks()
-            If RdyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ok Then
+            If RdyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return RdyState
             End If
@@ -345,7 +345,7 @@ Friend Class AU1x8210
             If nbRecord <> 63 Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_SRF")
-                Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ok)
+                Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Full score is given only when the count matched.
@@ -384,7 +384,7 @@ Friend Class AU1x8210
         ' instead.
         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
         ' Test Ok
-        Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ok)
+        Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
@@ -395,13 +395,13 @@ Friend Class AU1x8210
 
             RdyState = My.Component.TestComplete.CommonTasks()
 
-            If RdyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ok Then
+            If RdyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On retry, files left open in the working folder are closed first. If that
                 ' close fails, its state is returned; otherwise the original retry state is
                 ' returned.
-                If RdyState.ReadyState = Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.retry Then
+                If RdyState.ReadyState = Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim RdyStateClose As Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-                    If RdyStateClose.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ok Then
+                    If RdyStateClose.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return RdyStateClose
                     End If
@@ -418,7 +418,7 @@ Friend Class AU1x8210
             My.Component.TestComplete.CloseWorkingFile(Paths.Item("File_DestinationName_1"), Paths)
 
             RdyState = My.Component.TestComplete.CloseOtherFiles()
-            If RdyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ok Then
+            If RdyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return RdyState
             End If
@@ -429,7 +429,7 @@ Friend Class AU1x8210
 
             ' The working folder is cleared of open files before finalTasks receives it.
             RdyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-            If RdyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ok Then
+            If RdyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return RdyState
             End If

@@ -62,10 +62,10 @@ Friend Class AU1x8301
 		Try
 			Dim lenmReadyState As AssignedUnit.ReadyState
 			lenmReadyState = My.Component.PreInit.initAU(Resources)
-			If Not lenmReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then Return lenmReadyState
+			If Not lenmReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then Return lenmReadyState
 
 			lenmReadyState = My.Component.PreInit.IsValidApplication
-			If Not lenmReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If Not lenmReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
 				Return lenmReadyState
 			End If
@@ -101,7 +101,7 @@ Friend Class AU1x8301
 		Try
 			Dim lenmReadyState As AssignedUnit.ReadyState
 			lenmReadyState = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
-			If Not lenmReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If Not lenmReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString, "Init")
 				Return lenmReadyState
 			End If
@@ -137,7 +137,7 @@ Friend Class AU1x8301
 		Try
 			Dim lenmReadyState As AssignedUnit.ReadyState
 			lenmReadyState = My.Component.InitComplete.CommonTasks
-			If Not lenmReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If Not lenmReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
 				Return lenmReadyState
 			End If
@@ -152,7 +152,7 @@ Friend Class AU1x8301
 			initFieldTable = common.getFields(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Tools.Common.paramField.name, True)
 
 			lenmReadyState = My.Component.InitComplete.FinalTasks
-			If Not lenmReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If Not lenmReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
 				Return lenmReadyState
 			End If
@@ -175,7 +175,7 @@ Friend Class AU1x8301
 		Try
 			Dim lenmReadyState As AssignedUnit.ReadyState
 			lenmReadyState = My.Component.PreTest.CommonTasks()
-			If Not lenmReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If Not lenmReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return lenmReadyState
 			End If
@@ -186,37 +186,37 @@ Friend Class AU1x8301
 			' The checks run in order and stop at the first one that is not Ready: database
 			' open, table present, not in edit mode, valid table mode, table fields unchanged.
 			lenmReadyState = My.Component.PreTest.IsDatabaseOpened(Paths("File_DestinationName_1"), Paths)
-			If Not lenmReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If Not lenmReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return lenmReadyState
 			End If
 
 			lenmReadyState = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Table"), AcObjectType.acTable)
-			If Not lenmReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If Not lenmReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return lenmReadyState
 			End If
 
 			lenmReadyState = My.Component.PreTest.IsInEditMode(False)
-			If Not lenmReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If Not lenmReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return lenmReadyState
 			End If
 
 			lenmReadyState = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Table"), AcObjectType.acTable)
-			If Not lenmReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If Not lenmReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return lenmReadyState
 			End If
 
 			lenmReadyState = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("Var_Table"), initFieldTable)
-			If Not lenmReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If Not lenmReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return lenmReadyState
 			End If
 
 			lenmReadyState = My.Component.PreTest.FinalTasks
-			If Not lenmReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If Not lenmReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return lenmReadyState
 			End If
@@ -251,7 +251,7 @@ Friend Class AU1x8301
 			If Tools.Common.getObjectInCurrentDb(My.Component.Resources.AuResources.GetStringValue("Var_Form"), Microsoft.Office.Interop.Access.AcObjectType.acForm) Is Nothing Then
 				result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
 				TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-				Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+				Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 			End If
 			' An object state of 0 means the form is not open. Forms() only reaches open
 			' forms, so the form must be opened before it can be read.
@@ -266,7 +266,7 @@ Friend Class AU1x8301
 			If mofrmObject.RecordSource.ToLower <> My.Component.Resources.AuResources.GetStringValue("Var_Table").ToLower Then
 				result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
 				TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-				Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+				Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 			End If
 			'ajoute les champs de la fiche à mylsFieldList
 			For i = 0 To My.Component.ApplicationManager.Application.Forms.Item(My.Component.Resources.AuResources.GetStringValue("Var_Form")).Controls.Count - 1
@@ -279,7 +279,7 @@ Friend Class AU1x8301
 				If Not mylsFieldList.Contains(initFieldTable.Item(i)) Then
 					result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
 					TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-					Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+					Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 				End If
 			Next i
 
@@ -288,7 +288,7 @@ Friend Class AU1x8301
 			If mofrmObject.DefaultView <> 0 Then
 				result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_D")
 				TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
-				Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+				Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 			End If
 			result.Score = 100
 			result.Message = My.Component.Resources.AuResources.HtmlWellDone
@@ -310,7 +310,7 @@ Friend Class AU1x8301
 		End Try
 
 		TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-		Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+		Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 	End Function
 
 	Public Overrides Function TestComplete() As AssignedUnit.ReadyState
@@ -318,14 +318,14 @@ Friend Class AU1x8301
 		Try
 			Dim lenmReadyState As AssignedUnit.ReadyState
 			lenmReadyState = My.Component.TestComplete.CommonTasks
-			If Not lenmReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If Not lenmReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				' When CommonTasks reports NotReady, files in the working folder are still
 				' closed. If that close also fails, its state is returned in place of the
 				' first one.
-				If lenmReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.NotReady Then
+				If lenmReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
 					Dim Clotureok As AssignedUnit.ReadyState
 					Clotureok = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-					If Not Clotureok.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+					If Not Clotureok.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
 						TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
 						Return Clotureok
 					End If
@@ -341,7 +341,7 @@ Friend Class AU1x8301
 			My.Component.TestComplete.CloseWorkingFile(Paths("File_DestinationName_1"), Paths)
 
 			lenmReadyState = My.Component.TestComplete.CloseOtherFiles
-			If Not lenmReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If Not lenmReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
 				Return lenmReadyState
 			End If
@@ -350,7 +350,7 @@ Friend Class AU1x8301
 			My.Component.TestComplete.RestoreParamUser(userParameters)
 
 			lenmReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-			If Not lenmReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If Not lenmReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
 				Return lenmReadyState
 			End If

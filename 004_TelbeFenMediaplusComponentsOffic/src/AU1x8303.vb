@@ -1,4 +1,4 @@
-Imports TelbeFen.Mediaplus.Components.Office.V2016.Access.My
+Imports TelbeFen.Mediaplus.Components.Office.V2016.Access.AssignedUnits.My.Component
 Imports TelbeFen.Mediaplus.Components.Office.V2016.Access.AssignedUnits.Tools
 Imports TelbeFen.Mediaplus.Client.Plugin.Interfaces
 Imports TelbeFen.Mediaplus.Client.Plugin.Base

@@ -85,7 +85,7 @@ Friend Class AU1x8304
         Try
             Dim myReturn As ReadyState = My.Component.PreInit.initAU(Resources)
 
-            If myReturn.ReadyState <> ReadyState.EnuReadyState.RS_Ok Then
+            If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return myReturn
             End If
 
@@ -94,7 +94,7 @@ Friend Class AU1x8304
             '--------------------------
             myReturn = My.Component.PreInit.IsValidApplication()
 
-            If myReturn.ReadyState <> ReadyState.EnuReadyState.RS_Ok Then
+            If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreInit")
                 Return myReturn
             End If
@@ -142,7 +142,7 @@ Friend Class AU1x8304
             Dim myReturn As ReadyState = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
 
             ' Si ce n'est pas OK
-            If myReturn.ReadyState <> ReadyState.EnuReadyState.RS_Ok Then
+            If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "Init")
                 Return myReturn
             End If
@@ -188,7 +188,7 @@ Friend Class AU1x8304
         DebutTrace(Me.GetType.ToString, "InitComplete")
         Try
             Dim myreturn As ReadyState = My.Component.InitComplete.CommonTasks()
-            If myreturn.ReadyState <> ReadyState.EnuReadyState.RS_Ok Then
+            If myreturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "InitComplete")
                 Return myreturn
             End If
@@ -215,7 +215,7 @@ Friend Class AU1x8304
             Next
 
             myreturn = My.Component.InitComplete.FinalTasks()
-            If myreturn.ReadyState <> ReadyState.EnuReadyState.RS_Ok Then
+            If myreturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "InitComplete")
                 Return myreturn
             End If
@@ -242,7 +242,7 @@ Friend Class AU1x8304
         DebutTrace(Me.GetType.ToString, "PreTest")
         Try
             Dim myReturn As ReadyState = My.Component.PreTest.CommonTasks()
-            If myReturn.ReadyState <> ReadyState.EnuReadyState.RS_Ok Then
+            If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReturn
             End If
@@ -251,74 +251,74 @@ Friend Class AU1x8304
             ' Existence, open and active checks come before the comparisons, so the
             ' comparisons only run against an open, active form.
             myReturn = My.Component.PreTest.IsDatabaseOpened(Paths("File_DestinationName_1"), Paths)
-            If myReturn.ReadyState <> ReadyState.EnuReadyState.RS_Ok Then
+            If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReturn
             End If
             ' la table doit exister
             myReturn = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Table"), AcObjectType.acTable)
-            If myReturn.ReadyState <> ReadyState.EnuReadyState.RS_Ok Then
+            If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReturn
             End If
             ' le formulaire doit exister
             myReturn = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Form"), AcObjectType.acForm)
-            If myReturn.ReadyState <> ReadyState.EnuReadyState.RS_Ok Then
+            If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReturn
             End If
             ' le formulaire doit être ouvert
             myReturn = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("Var_Form"), AcObjectType.acForm)
-            If myReturn.ReadyState <> ReadyState.EnuReadyState.RS_Ok Then
+            If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReturn
             End If
 
             ' le formulaire doit être actif
             myReturn = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("Var_Form"), AcObjectType.acForm)
-            If myReturn.ReadyState <> ReadyState.EnuReadyState.RS_Ok Then
+            If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReturn
             End If
             ' on vérifie le mode édition
             myReturn = My.Component.PreTest.IsInEditMode(False)
-            If myReturn.ReadyState <> ReadyState.EnuReadyState.RS_Ok Then
+            If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReturn
             End If
             ' Vérification du mode pour le formulaire principal
             myReturn = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Form"), AcObjectType.acForm)
-            If myReturn.ReadyState <> ReadyState.EnuReadyState.RS_Ok Then
+            If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReturn
             End If
             ' Vérification du mode pour la table
             myReturn = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Table"), AcObjectType.acTable)
-            If myReturn.ReadyState <> ReadyState.EnuReadyState.RS_Ok Then
+            If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReturn
             End If
 
             ' Comparaison du formulaire source
             myReturn = My.Component.PreTest.SourceFormOK(My.Component.Resources.AuResources.GetStringValue("Var_Form"), My.Component.Resources.AuResources.GetStringValue("Var_SourceForm"))
-            If myReturn.ReadyState <> ReadyState.EnuReadyState.RS_Ok Then
+            If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReturn
             End If
             ' Comparaison de la table
             myReturn = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("Var_Table"), initFieldTable)
-            If myReturn.ReadyState <> ReadyState.EnuReadyState.RS_Ok Then
+            If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReturn
             End If
             ' Vérification de la structure du formulaire
             myReturn = My.Component.PreTest.ControlFormOK(My.Component.Resources.AuResources.GetStringValue("Var_Form"), InitControlForm)
-            If myReturn.ReadyState <> ReadyState.EnuReadyState.RS_Ok Then
+            If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReturn
             End If
             myReturn = My.Component.PreTest.FinalTasks()
-            If myReturn.ReadyState <> ReadyState.EnuReadyState.RS_Ok Then
+            If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReturn
             End If
@@ -361,7 +361,7 @@ Friend Class AU1x8304
                     ' An enabled TextBox is a failed answer, yet the phase still returns
                     ' RS_Ok: the outcome is carried by result.Message, and result.Score keeps
                     ' the value of the new Result created above, never 100.
-                    Return New ReadyState(ReadyState.EnuReadyState.RS_Ok)
+                    Return New ReadyState(ReadyState.EnuReadyState.Ok)
                 End If
             Next
 
@@ -383,7 +383,7 @@ Friend Class AU1x8304
             myFo_Formation = Nothing
         End Try
         FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New ReadyState(ReadyState.EnuReadyState.RS_Ok)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As ReadyState
@@ -391,12 +391,12 @@ Friend Class AU1x8304
         Try
             ' Tâches communes à toutes les AU, exceptés les spécifiques PPP.
             Dim myReturn As ReadyState = My.Component.TestComplete.CommonTasks()
-            If myReturn.ReadyState <> ReadyState.EnuReadyState.RS_Ok Then
+            If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' The working folder's files are closed only on RS_Stopped; any other failed
                 ' state returns without closing them.
-                If myReturn.ReadyState = ReadyState.EnuReadyState.RS_Stopped Then
+                If myReturn.ReadyState = ReadyState.EnuReadyState.Ko Then
                     Dim myCloseReturn As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-                    If myCloseReturn.ReadyState <> ReadyState.EnuReadyState.RS_Ok Then
+                    If myCloseReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         FinTrace(Me.GetType.ToString, "TestComplete")
                         Return myCloseReturn
                     End If
@@ -413,7 +413,7 @@ Friend Class AU1x8304
             myReturn = My.Component.TestComplete.CloseOtherFiles()
             ' If CloseOtherFiles fails, RestoreParamUser and the closing of the working
             ' folder's files are skipped.
-            If myReturn.ReadyState <> ReadyState.EnuReadyState.RS_Ok Then
+            If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "TestComplete")
                 Return myReturn
             End If
@@ -421,7 +421,7 @@ Friend Class AU1x8304
             My.Component.TestComplete.RestoreParamUser(auUserParameters)
             ' fermer les fichiers dans les répertoires Jalralor
             myReturn = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-            If myReturn.ReadyState <> ReadyState.EnuReadyState.RS_Ok Then
+            If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "TestComplete")
                 Return myReturn
             End If

@@ -64,7 +64,7 @@ Friend Class AU1x8305
             ' Initilisation des ressources
             myReadyState = My.Component.PreInit.initAU(Me.Resources)
 
-            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.Succes Then
+            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
 
                 Return myReadyState
 
@@ -73,7 +73,7 @@ Friend Class AU1x8305
             ' Etat de l'application
             myReadyState = My.Component.PreInit.IsValidApplication
 
-            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.Succes Then
+            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return myReadyState
@@ -134,7 +134,7 @@ Friend Class AU1x8305
 
             Dim myReadyState As ReadyState = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
 
-            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.Succes Then
+            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return myReadyState
@@ -199,7 +199,7 @@ Friend Class AU1x8305
 
             Dim myReadyState As ReadyState = My.Component.InitComplete.CommonTasks()
 
-            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.Succes Then
+            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
 
@@ -230,7 +230,7 @@ Friend Class AU1x8305
             Next
 
             myReadyState = My.Component.InitComplete.FinalTasks()
-            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.Succes Then
+            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
 
@@ -281,7 +281,7 @@ Friend Class AU1x8305
 
             Dim myReadyState As ReadyState = My.Component.PreTest.CommonTasks()
 
-            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.Succes Then
+            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 
@@ -293,7 +293,7 @@ Friend Class AU1x8305
             My.Component.ApplicationManager.Activate()
 
             myReadyState = My.Component.PreTest.IsDatabaseOpened(Paths("File_DestinationName_1"), Paths)
-            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.Succes Then
+            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 
@@ -303,7 +303,7 @@ Friend Class AU1x8305
 
             'Table 
             myReadyState = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Table"), AcObjectType.acTable)
-            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.Succes Then
+            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 
@@ -314,7 +314,7 @@ Friend Class AU1x8305
 
             'Form exists
             myReadyState = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Form"), AcObjectType.acForm)
-            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.Succes Then
+            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 
@@ -324,7 +324,7 @@ Friend Class AU1x8305
 
             'Form opened
             myReadyState = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("Var_Form"), AcObjectType.acForm)
-            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.Succes Then
+            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 
@@ -334,7 +334,7 @@ Friend Class AU1x8305
 
             'Activate the form
             myReadyState = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("Var_Form"), AcObjectType.acForm)
-            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.Succes Then
+            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 
@@ -344,7 +344,7 @@ Friend Class AU1x8305
 
             'Mode edition ?
             myReadyState = My.Component.PreTest.IsInEditMode(False)
-            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.Succes Then
+            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 
@@ -354,7 +354,7 @@ Friend Class AU1x8305
 
             'Form Mode 
             myReadyState = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Form"), AcObjectType.acForm)
-            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.Succes Then
+            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 
@@ -363,7 +363,7 @@ Friend Class AU1x8305
             End If
 
             myReadyState = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Table"), AcObjectType.acTable)
-            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.Succes Then
+            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 
@@ -374,7 +374,7 @@ Friend Class AU1x8305
             'Form comparison (name, caption, source object, pk field, pusn field)
 
             myReadyState = My.Component.PreTest.SourceFormOK(My.Component.Resources.AuResources.GetStringValue("Var_Form"), My.Component.Resources.AuResources.GetStringValue("Var_SourceForm"))
-            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.Succes Then
+            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 
@@ -385,7 +385,7 @@ Friend Class AU1x8305
             ' Compares the table with the field snapshot taken in InitComplete; without that phase
             ' the snapshot is empty.
             myReadyState = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("Var_Table"), initFieldTable)
-            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.Succes Then
+            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 
@@ -394,7 +394,7 @@ Friend Class AU1x8305
             End If
 
             myReadyState = My.Component.PreTest.ControlFormOK(My.Component.Resources.AuResources.GetStringValue("Var_Form"), initControlForm)
-            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.Succes Then
+            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 
@@ -403,7 +403,7 @@ Friend Class AU1x8305
             End If
 
             myReadyState = My.Component.PreTest.FinalTasks()
-            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.Succes Then
+            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 
@@ -444,16 +444,16 @@ Friend Class AU1x8305
 
             'common tasks
             Dim myReadyState As ReadyState = My.Component.TestComplete.CommonTasks()
-            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.Succes Then
+            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
 
                 ' Only an Erreur state closes the working-folder files before leaving. If that
                 ' close fails, its state is returned instead of the original one.
-                If myReadyState.ReadyState = ReadyState.EnuReadyState.Erreur Then
+                If myReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
 
                     'close all files in JALRALOR_Tools before exiting
                     'close all office files contained in JALRALOR_ToolsX
                     Dim myReadyState2 As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-                    If Not myReadyState2.ReadyState = ReadyState.EnuReadyState.Succes Then
+                    If Not myReadyState2.ReadyState = ReadyState.EnuReadyState.Ok Then
 
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
 
@@ -477,7 +477,7 @@ Friend Class AU1x8305
 
             'Close all other forms
             myReadyState = My.Component.TestComplete.CloseOtherFiles()
-            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.Succes Then
+            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
 
@@ -491,7 +491,7 @@ Friend Class AU1x8305
             'close all files in JALRALOR_Tools before exiting
             'close all office files contained in JALRALOR_ToolsX
             myReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.Succes Then
+            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
 

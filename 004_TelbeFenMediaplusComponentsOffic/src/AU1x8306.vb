@@ -57,11 +57,11 @@ Friend Class AU1x8306
         Try
             'Appel de la méthode commune initAU de la classe PreInit 
             Dim oRS_Ret As AssignedUnit.ReadyState = My.Component.PreInit.initAU(Me.Resources)
-            If (oRS_Ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.YES) Then Return oRS_Ret
+            If (oRS_Ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then Return oRS_Ret
 
             'Appel de la méthode commune pour vérifier si l'application est valide  
             oRS_Ret = My.Component.PreInit.IsValidApplication()
-            If Not oRS_Ret.ReadyState = AssignedUnit.ReadyState.EnuReadyState.YES Then
+            If Not oRS_Ret.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return oRS_Ret
             End If
@@ -108,7 +108,7 @@ Friend Class AU1x8306
 
             'Appel de la méthode commune CommonTasks de la classe Init 
             Dim oRS_Ret As AssignedUnit.ReadyState = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
-            If Not oRS_Ret.ReadyState = AssignedUnit.ReadyState.EnuReadyState.YES Then
+            If Not oRS_Ret.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
                 Return oRS_Ret
             End If
@@ -170,7 +170,7 @@ Friend Class AU1x8306
         Try
             'Appel de la méthode commune CommonTasks de la classe InitComplete 
             Dim oRS_Ret As AssignedUnit.ReadyState = My.Component.InitComplete.CommonTasks()
-            If Not oRS_Ret.ReadyState = AssignedUnit.ReadyState.EnuReadyState.YES Then
+            If Not oRS_Ret.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return oRS_Ret
             End If
@@ -211,7 +211,7 @@ Friend Class AU1x8306
 
             'Appel de la méthode commune FinalTasks de la classe InitComplete 
             oRS_Ret = My.Component.InitComplete.FinalTasks()
-            If Not oRS_Ret.ReadyState = AssignedUnit.ReadyState.EnuReadyState.YES Then
+            If Not oRS_Ret.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return oRS_Ret
             End If
@@ -251,7 +251,7 @@ Friend Class AU1x8306
         Try
             'Appel de la méthode commune CommonTasks de la classe PreTest 
             Dim oRS_Ret As AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks()
-            If Not oRS_Ret.ReadyState = AssignedUnit.ReadyState.EnuReadyState.YES Then
+            If Not oRS_Ret.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return oRS_Ret
             End If
@@ -261,87 +261,87 @@ Friend Class AU1x8306
 
             'vérifier si le fichier est ouvert
             oRS_Ret = My.Component.PreTest.IsDatabaseOpened(Paths("File_DestinationName_1"), Paths)
-            If Not oRS_Ret.ReadyState = AssignedUnit.ReadyState.EnuReadyState.YES Then
+            If Not oRS_Ret.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return oRS_Ret
             End If
 
             'vérifie si la table Commandes existe
             oRS_Ret = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_TableCommandes"), AccessInterop.AcObjectType.acTable)
-            If Not oRS_Ret.ReadyState = AssignedUnit.ReadyState.EnuReadyState.YES Then
+            If Not oRS_Ret.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return oRS_Ret
             End If
 
             'vérifie si la table Clients existe
             oRS_Ret = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_TableClients"), AccessInterop.AcObjectType.acTable)
-            If Not oRS_Ret.ReadyState = AssignedUnit.ReadyState.EnuReadyState.YES Then
+            If Not oRS_Ret.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return oRS_Ret
             End If
 
             'vérifie si le formulaire Commandes existe
             oRS_Ret = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Form"), AccessInterop.AcObjectType.acForm)
-            If Not oRS_Ret.ReadyState = AssignedUnit.ReadyState.EnuReadyState.YES Then
+            If Not oRS_Ret.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return oRS_Ret
             End If
 
             'vérifie si le sous-formulaire existe
             oRS_Ret = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_SubForm"), AccessInterop.AcObjectType.acForm)
-            If Not oRS_Ret.ReadyState = AssignedUnit.ReadyState.EnuReadyState.YES Then
+            If Not oRS_Ret.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return oRS_Ret
             End If
 
             'vérifie si le formulaire Commandes et ouvert
             oRS_Ret = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("Var_Form"), AccessInterop.AcObjectType.acForm)
-            If Not oRS_Ret.ReadyState = AssignedUnit.ReadyState.EnuReadyState.YES Then
+            If Not oRS_Ret.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return oRS_Ret
             End If
 
             'vérifie si le formulaire Commandes est actif
             oRS_Ret = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("Var_Form"), AccessInterop.AcObjectType.acForm)
-            If Not oRS_Ret.ReadyState = AssignedUnit.ReadyState.EnuReadyState.YES Then
+            If Not oRS_Ret.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return oRS_Ret
             End If
 
             'vérifie si Access n'est pas en mode édition
             oRS_Ret = My.Component.PreTest.IsInEditMode(False)
-            If Not oRS_Ret.ReadyState = AssignedUnit.ReadyState.EnuReadyState.YES Then
+            If Not oRS_Ret.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return oRS_Ret
             End If
 
             'vérifie si Access n'est pas en mode créer, création ou filtrer
             oRS_Ret = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Form"), AccessInterop.AcObjectType.acForm)
-            If Not oRS_Ret.ReadyState = AssignedUnit.ReadyState.EnuReadyState.YES Then
+            If Not oRS_Ret.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return oRS_Ret
             End If
 
             oRS_Ret = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_TableCommandes"), AccessInterop.AcObjectType.acTable)
-            If Not oRS_Ret.ReadyState = AssignedUnit.ReadyState.EnuReadyState.YES Then
+            If Not oRS_Ret.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return oRS_Ret
             End If
 
             oRS_Ret = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_TableClients"), AccessInterop.AcObjectType.acTable)
-            If Not oRS_Ret.ReadyState = AssignedUnit.ReadyState.EnuReadyState.YES Then
+            If Not oRS_Ret.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return oRS_Ret
             End If
 
             oRS_Ret = My.Component.PreTest.SourceFormOK(My.Component.Resources.AuResources.GetStringValue("Var_Form"), My.Component.Resources.AuResources.GetStringValue("Var_SourceForm"))
-            If Not oRS_Ret.ReadyState = AssignedUnit.ReadyState.EnuReadyState.YES Then
+            If Not oRS_Ret.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return oRS_Ret
             End If
 
             oRS_Ret = Me.SourceSubFormOK(My.Component.Resources.AuResources.GetStringValue("Var_Form"), My.Component.Resources.AuResources.GetStringValue("Var_SubForm"), My.Component.Resources.AuResources.GetStringValue("Var_SourceSubForm"))
-            If Not oRS_Ret.ReadyState = AssignedUnit.ReadyState.EnuReadyState.YES Then
+            If Not oRS_Ret.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return oRS_Ret
             End If
@@ -349,13 +349,13 @@ Friend Class AU1x8306
             ' The field lists of both tables must still match the baselines from InitComplete.
             ' PreTest therefore depends on InitComplete having run on the same instance.
             oRS_Ret = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("Var_TableCommandes"), initFieldTable1)
-            If Not oRS_Ret.ReadyState = AssignedUnit.ReadyState.EnuReadyState.YES Then
+            If Not oRS_Ret.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return oRS_Ret
             End If
 
             oRS_Ret = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("Var_TableClients"), initFieldTable2)
-            If Not oRS_Ret.ReadyState = AssignedUnit.ReadyState.EnuReadyState.YES Then
+            If Not oRS_Ret.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return oRS_Ret
             End If
@@ -363,20 +363,20 @@ Friend Class AU1x8306
             ' The main form is compared with CompareList306, which allows extra controls. The
             ' subform below is compared with common.CompareList.
             oRS_Ret = Me.ControlFormOK306(My.Component.Resources.AuResources.GetStringValue("Var_Form"), initControlForm)
-            If Not oRS_Ret.ReadyState = AssignedUnit.ReadyState.EnuReadyState.YES Then
+            If Not oRS_Ret.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return oRS_Ret
             End If
 
             oRS_Ret = Me.ControlSubFormOK(My.Component.Resources.AuResources.GetStringValue("Var_Form"), My.Component.Resources.AuResources.GetStringValue("Var_SubForm"), initControlSubForm)
-            If Not oRS_Ret.ReadyState = AssignedUnit.ReadyState.EnuReadyState.YES Then
+            If Not oRS_Ret.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return oRS_Ret
             End If
 
             'Appel de la méthode commune FinalTasks de la classe PreTest 
             oRS_Ret = My.Component.PreTest.FinalTasks()
-            If Not oRS_Ret.ReadyState = AssignedUnit.ReadyState.EnuReadyState.YES Then
+            If Not oRS_Ret.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return oRS_Ret
             End If
@@ -436,7 +436,7 @@ Friend Class AU1x8306
             If subfrm Is Nothing Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_SRF")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.YES)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             Else
 
                 ' The learner passes only when LinkChildFields equals Var_FieldCode; any other
@@ -446,7 +446,7 @@ Friend Class AU1x8306
                 If CType(subfrm, AccessInterop.SubForm).LinkChildFields <> My.Component.Resources.AuResources.GetStringValue("Var_FieldCode") Or CType(subfrm, AccessInterop.SubForm).LinkChildFields <> My.Component.Resources.AuResources.GetStringValue("Var_FieldCode") Then
                     result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                     TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
-                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.YES)
+                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
             End If
 
@@ -470,7 +470,7 @@ Friend Class AU1x8306
         End Try
 
         TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.YES)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
 
     End Function
@@ -485,12 +485,12 @@ Friend Class AU1x8306
         Try
             'Appel de la méthode commune CommonTasks de la classe 
             Dim oRS_Ret As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks()
-            If Not oRS_Ret.ReadyState = AssignedUnit.ReadyState.EnuReadyState.YES Then
+            If Not oRS_Ret.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On PARTIAL, files in the working folder are still closed before returning.
                 ' If that close fails, its state is returned instead of the PARTIAL one.
-                If oRS_Ret.ReadyState = AssignedUnit.ReadyState.EnuReadyState.PARTIAL Then
+                If oRS_Ret.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim oRS_Close As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-                    If Not oRS_Close.ReadyState = AssignedUnit.ReadyState.EnuReadyState.YES Then
+                    If Not oRS_Close.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return oRS_Close
                     End If
@@ -502,7 +502,7 @@ Friend Class AU1x8306
             My.Component.TestComplete.RestoreParamDatabase(userParameters)
             My.Component.TestComplete.CloseWorkingFile(Paths("File_DestinationName_1"), Paths)
             oRS_Ret = My.Component.TestComplete.CloseOtherFiles
-            If Not oRS_Ret.ReadyState = AssignedUnit.ReadyState.EnuReadyState.YES Then
+            If Not oRS_Ret.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return oRS_Ret
             End If
@@ -510,7 +510,7 @@ Friend Class AU1x8306
             ' The working folder is closed after the user parameters are restored. finalTasks,
             ' which removes the files, is reached only when every close step returned YES.
             oRS_Ret = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-            If Not oRS_Ret.ReadyState = AssignedUnit.ReadyState.EnuReadyState.YES Then
+            If Not oRS_Ret.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return oRS_Ret
             End If
@@ -574,7 +574,7 @@ Friend Class AU1x8306
                 mesgBoxContent.Buttons = Windows.Forms.MessageBoxButtons.OK
                 mesgBoxContent.Icon = Windows.Forms.MessageBoxIcon.Exclamation
                 TraceHelp.FinTrace(Me.GetType().ToString(), "ControlFormOK306", "ShowDialogAndStartAgain")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.NO, mesgBoxContent)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ko, mesgBoxContent)
             End If
 
         Catch ex As WindowsApplicationException
@@ -594,7 +594,7 @@ Friend Class AU1x8306
         End Try
 
         TraceHelp.FinTrace(Me.GetType().ToString(), "ControlFormOK306", "Ok") 'OK
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.YES)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -627,7 +627,7 @@ Friend Class AU1x8306
                         Exit For
                     Else
                         TraceHelp.FinTrace(Me.GetType().ToString(), "SourceSubFormOK", "ShowDialogAndStartAgain") 'OK
-                        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.NO, mesgBoxContent)
+                        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ko, mesgBoxContent)
                     End If
                 End If
             Next
@@ -645,7 +645,7 @@ Friend Class AU1x8306
                                 Exit For
                             Else
                                 TraceHelp.FinTrace(Me.GetType().ToString(), "SourceSubFormOK", "ShowDialogAndStartAgain") 'OK
-                                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.NO, mesgBoxContent)
+                                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ko, mesgBoxContent)
                             End If
                         End If
                     End If
@@ -658,7 +658,7 @@ Friend Class AU1x8306
 
                     If Not CType(My.Component.ApplicationManager.Application.Forms(My.Component.Resources.AuResources.GetStringValue("Var_SubForm")), AccessInterop.Form).RecordSource.ToLower() = sourceSubForm.ToLower() Then
                         TraceHelp.FinTrace(Me.GetType().ToString(), "SourceSubFormOK", "ShowDialogAndStartAgain") 'OK
-                        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.NO, mesgBoxContent)
+                        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ko, mesgBoxContent)
                     End If
                 End If
             End If
@@ -680,7 +680,7 @@ Friend Class AU1x8306
         End Try
 
         TraceHelp.FinTrace(Me.GetType().ToString(), "SourceSubFormOK", "Ok") 'OK
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.YES)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -780,7 +780,7 @@ Friend Class AU1x8306
 
             If Not common.CompareList(initControlForm, tmplist) Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "ControlSubFormOK", "ShowDialogAndStartAgain") 'OK
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.NO, mesgBoxContent)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ko, mesgBoxContent)
             End If
 
         Catch ex As WindowsApplicationException
@@ -802,7 +802,7 @@ Friend Class AU1x8306
         End Try
 
         TraceHelp.FinTrace(Me.GetType().ToString(), "ControlSubFormOK", "Ok") 'OK
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.YES)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 

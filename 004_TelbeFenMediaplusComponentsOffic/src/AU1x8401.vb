@@ -30,7 +30,7 @@ Friend Class AU1x8401
     ''' that were never saved.
     ''' </summary>
     Dim userParams As New UserParameters
-    Private commonTools As New Common
+    Private commonTools As New Tools.Common
     Private dialogBoxTools As New DialogBox
     Private initFieldTable As New MyListOfString
 
@@ -213,7 +213,7 @@ Friend Class AU1x8401
             My.Component.ApplicationManager.Application.DoCmd.OpenForm(DirectCast(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_Form"), AcFormView.acDesign)
 
             ''RECUP OBJET FORM
-            initFieldTable = commonTools.getFields(DirectCast(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_Table"), Common.paramField.name, True)
+            initFieldTable = commonTools.getFields(DirectCast(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_Table"), Tools.Common.paramField.name, True)
 
             'Execute task common to all assigned units
             oReadyState = My.Component.InitComplete.FinalTasks()
@@ -434,13 +434,13 @@ Friend Class AU1x8401
             oReadyState = My.Component.TestComplete.CommonTasks()
 
             If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                ' On Ignore, only the working folder's files are closed, and the Ignore state
+                ' On Ko, only the working folder's files are closed, and the Ko state
                 ' is returned. The parameter restores and the call to MyBase.TestComplete are
                 ' skipped. Any other non-Ok state returns without closing anything.
-                If oReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ignore Then
+                If oReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     'CloseAllFilesInJalralorFolders
                     Dim oCloseState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-                    ' Only a failed close replaces the Ignore state as the return value.
+                    ' Only a failed close replaces the Ko state as the return value.
                     If oCloseState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return oCloseState

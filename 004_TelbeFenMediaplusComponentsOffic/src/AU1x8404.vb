@@ -64,13 +64,13 @@ Friend Class AU1x8404
 
             ' initialisation des donnees Resources et pioPaths
             Dim myReadyState As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.PreInit.initAU(Resources)
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return myReadyState
             End If
 
             ' test version application
             myReadyState = My.Component.PreInit.IsValidApplication()
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return myReadyState
             End If
@@ -127,7 +127,7 @@ Friend Class AU1x8404
 
             ' réalisation des taches de restauration avant le déroulement de chaque AU
             Dim myReadyState As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
                 Return myReadyState
             End If
@@ -190,7 +190,7 @@ Friend Class AU1x8404
 
             ' réalisation des taches communes d'initialisation 
             Dim myReadyState As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.InitComplete.CommonTasks()
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return myReadyState
             End If
@@ -209,7 +209,7 @@ Friend Class AU1x8404
 
             ' réalisation des taches finales de cette phase d'initialisation
             myReadyState = My.Component.InitComplete.FinalTasks()
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return myReadyState
             End If
@@ -245,7 +245,7 @@ Friend Class AU1x8404
 
             ' récupération de l'état de l'AU du système
             Dim myReadyState As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks()
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return myReadyState
             End If
@@ -259,7 +259,7 @@ Friend Class AU1x8404
             ' -----------------------
             ' test si la base est ouverte
             myReadyState = My.Component.PreTest.IsDatabaseOpened(Paths("File_DestinationName_1"), Paths)
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return myReadyState
             End If
@@ -268,13 +268,13 @@ Friend Class AU1x8404
             ' -------------------------------
             ' test l'existence de l'objet table
             myReadyState = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return myReadyState
             End If
             ' test l'existence de l'objet form
             myReadyState = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Form"), Microsoft.Office.Interop.Access.AcObjectType.acForm)
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return myReadyState
             End If
@@ -283,54 +283,54 @@ Friend Class AU1x8404
             ' ---------------------------------
             ' test des objets form ouverts
             myReadyState = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("Var_Form"), Microsoft.Office.Interop.Access.AcObjectType.acForm)
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return myReadyState
             End If
 
             ' sélection des objets activés
             myReadyState = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("Var_Form"), Microsoft.Office.Interop.Access.AcObjectType.acForm)
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return myReadyState
             End If
 
             ' l'objet form n'est pas en mode edition
             myReadyState = My.Component.PreTest.IsInEditMode(False)
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return myReadyState
             End If
 
             ' fermeture objet en mode affichage
             myReadyState = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Form"), Microsoft.Office.Interop.Access.AcObjectType.acForm)
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return myReadyState
             End If
             myReadyState = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return myReadyState
             End If
 
             ' Source RecordSource du form = table
             myReadyState = My.Component.PreTest.SourceFormOK(My.Component.Resources.AuResources.GetStringValue("Var_Form"), My.Component.Resources.AuResources.GetStringValue("Var_Table"))
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return myReadyState
             End If
 
             ' test des champs de la table
             myReadyState = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("Var_Table"), initFieldTable)
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return myReadyState
             End If
 
             ' réalisation des taches finales de cette phase
             myReadyState = My.Component.PreTest.FinalTasks()
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return myReadyState
             End If
@@ -390,7 +390,7 @@ Friend Class AU1x8404
             If iNumberOfOptionGroup = 0 Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_SRF")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' With several groups, oOptionGroup refers only to the last one found, so grading
@@ -398,7 +398,7 @@ Friend Class AU1x8404
             If iNumberOfOptionGroup > 1 Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
 
@@ -442,7 +442,7 @@ Friend Class AU1x8404
                 ' and other controls do not count.
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' test la presence des informations liees aux 3 OptionButtons = OK/AU
@@ -453,7 +453,7 @@ Friend Class AU1x8404
                 ' group's labels, compared without case.
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_D")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_D")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' test les valeurs = OK/AU
@@ -466,7 +466,7 @@ Friend Class AU1x8404
                 ' lookups, so this holds even when an earlier comparison already failed.
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_F")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_F")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' test la valeur par défaut du groupe d'options
@@ -475,7 +475,7 @@ Friend Class AU1x8404
                 ' check.
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_E")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_E")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' test du champ lié au OptionGroup
@@ -483,7 +483,7 @@ Friend Class AU1x8404
                 ' The bound field is compared without case against Var_StoredField.
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_G")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_G")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' test contenu label dans le OptionGroup
@@ -492,7 +492,7 @@ Friend Class AU1x8404
                 ' captions, so any label inside the group that carries it passes.
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_H")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_H")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
 
@@ -521,7 +521,7 @@ Friend Class AU1x8404
         ' Only reached on a full pass; every grading message returns earlier inside the Try,
         ' after the Finally runs.
         TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
     ''' <summary>
     ''' Counts option groups among the form's top-level controls and leaves oOptionGroup on the
@@ -572,11 +572,11 @@ Friend Class AU1x8404
 
             ' réalisation des taches de restauration après le déroulement de chaque AU
             Dim myReadyState As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks()
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' en cas de bug on essaye de fermer tous les fichiers
-                If myReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.KO Then
+                If myReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim closeReadyState As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-                    If closeReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+                    If closeReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return closeReadyState
                     End If
@@ -597,7 +597,7 @@ Friend Class AU1x8404
 
             ' fermeture des autres fichiers
             myReadyState = My.Component.TestComplete.CloseOtherFiles()
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return myReadyState
             End If
@@ -607,7 +607,7 @@ Friend Class AU1x8404
 
             ' fermeture de tous les fichiers accédés
             myReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return myReadyState
             End If

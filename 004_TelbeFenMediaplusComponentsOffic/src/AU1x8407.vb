@@ -89,12 +89,12 @@ Friend Class AU1x8407
             myReadyState = My.Component.PreInit.initAU(Resources)
             ' A failed resource check returns at once. The later steps, including the registry
             ' changes, are then never made.
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return myReadyState
             End If
             'controler la version du fichier Access doit etre >= 2000
             myReadyState = My.Component.PreInit.IsValidApplication()
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 #Region " traces "
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
 #End Region
@@ -170,7 +170,7 @@ Friend Class AU1x8407
             'tâches génériques
             myReadyState = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
 
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 #Region " traces "
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Init")
 #End Region
@@ -251,7 +251,7 @@ Friend Class AU1x8407
             myReadyState = My.Component.InitComplete.CommonTasks()
             ' A state that is not IsReady from the common tasks stops the phase before the report
             ' is opened.
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 #Region " traces "
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
 #End Region
@@ -280,7 +280,7 @@ Friend Class AU1x8407
 
             ' The result of FinalTasks is only checked after the report has been opened and the
             ' control selected.
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 #Region " traces "
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
 #End Region
@@ -336,7 +336,7 @@ Friend Class AU1x8407
         Try
             'tâches génériques
             myReadyState = My.Component.PreTest.CommonTasks()
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 #Region " traces "
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 #End Region
@@ -347,7 +347,7 @@ Friend Class AU1x8407
 
             'vérifier si le fichier Access est ouvert 
             myReadyState = My.Component.PreTest.IsDatabaseOpened(Paths.Item("File_DestinationName_1"), Paths)
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 #Region " traces "
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 #End Region
@@ -356,7 +356,7 @@ Friend Class AU1x8407
 
             'vérifier si la table "T_REMUNERATION" existe 
             myReadyState = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Table"), AccessInterop.AcObjectType.acTable)
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 #Region " traces "
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 #End Region
@@ -365,7 +365,7 @@ Friend Class AU1x8407
 
             'vérifier si l'état "R_REMUNERATION" existe 
             myReadyState = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Report"), AccessInterop.AcObjectType.acReport)
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 #Region " traces "
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 #End Region
@@ -374,7 +374,7 @@ Friend Class AU1x8407
 
             'Vérifier si l'état "R_REMUNERATION" est ouvert 
             myReadyState = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("Var_Report"), AccessInterop.AcObjectType.acReport)
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 #Region " traces "
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 #End Region
@@ -383,7 +383,7 @@ Friend Class AU1x8407
 
             'Vérifier si l'état "R_REMUNERATION" est déverouillé 
             myReadyState = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("Var_Report"), AccessInterop.AcObjectType.acReport)
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 #Region " traces "
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 #End Region
@@ -392,7 +392,7 @@ Friend Class AU1x8407
 
             'Vérifier si le mode d'edition est actif 
             myReadyState = My.Component.PreTest.IsInEditMode(False)
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 #Region " traces "
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 #End Region
@@ -401,7 +401,7 @@ Friend Class AU1x8407
 
             'vaérifier si le mode d'affichage de la table "T_REMUNERATION" est valide
             myReadyState = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Table"), AccessInterop.AcObjectType.acTable)
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 #Region " traces "
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 #End Region
@@ -410,7 +410,7 @@ Friend Class AU1x8407
 
             'vaérifier si le mode d'affichage de l'etat "R_REMUNERATION" est valide
             myReadyState = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Report"), AccessInterop.AcObjectType.acReport)
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 #Region " traces "
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 #End Region
@@ -419,7 +419,7 @@ Friend Class AU1x8407
 
             'Vérifier si la Source de controle de l'état "R_REMUNERATION" est correcte 
             myReadyState = My.Component.PreTest.SourceReportOK(My.Component.Resources.AuResources.GetStringValue("Var_Report"), My.Component.Resources.AuResources.GetStringValue("Var_Table"))
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 #Region " traces "
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 #End Region
@@ -430,7 +430,7 @@ Friend Class AU1x8407
             myReadyState = My.Component.PreTest.countSectionsReportOK(My.Component.Resources.AuResources.GetStringValue("Var_Report"), 7)
             ' The expected section count of 7 is passed in here. It must match the report as
             ' shipped in the template.
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 #Region " traces "
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 #End Region
@@ -439,7 +439,7 @@ Friend Class AU1x8407
 
             'vérifier si le pied de l'état "R_REMUNERATION" existe 
             myReadyState = My.Component.PreTest.isSectionReportExist(My.Component.Resources.AuResources.GetStringValue("Var_Report"), AccessInterop.AcSection.acFooter)
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 #Region " traces "
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 #End Region
@@ -449,7 +449,7 @@ Friend Class AU1x8407
             'verifier si le controle existe et est de type zone de texte dans la section pied de groupe
             'evite de renommer l'objet: le code pre-existant dans la bibliotheque a été modifié
             myReadyState = My.Component.PreTest.isControlExist(My.Component.Resources.AuResources.GetStringValue("Var_Report"), AccessInterop.AcSection.acGroupLevel1Footer, My.Component.Resources.AuResources.GetStringValue("Var_ControlName"), AccessInterop.AcControlType.acTextBox)
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 #Region " traces "
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 #End Region
@@ -461,7 +461,7 @@ Friend Class AU1x8407
             myReadyState = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("Var_Table"), initFieldTable)
             ' Compares the current fields of Var_Table with the snapshot taken in InitComplete,
             ' not with a fixed list in the resources.
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 #Region " traces "
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 #End Region
@@ -470,7 +470,7 @@ Friend Class AU1x8407
 
             'tâches génériques après l'exécution du code spécifique
             myReadyState = My.Component.PreTest.FinalTasks()
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 #Region " traces "
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 #End Region
@@ -550,7 +550,7 @@ Friend Class AU1x8407
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
 #End Region
                 'Retour à la classe de base
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.IsReady)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             ElseIf (text.ControlSource.ToLower <> My.Component.Resources.AuResources.GetStringValue("Var_ControlSource1").ToLower) And (text.ControlSource.ToLower <> My.Component.Resources.AuResources.GetStringValue("Var_ControlSource2").ToLower) Then
                 ' Reached when the source mentions count but equals neither accepted expression.
                 ' The comparison ignores case only. Any other difference, such as extra spaces or
@@ -560,7 +560,7 @@ Friend Class AU1x8407
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
 #End Region
                 'Retour à la classe de base
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.IsReady)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             Else
                 ' Full score is given only when the source equals Var_ControlSource1 or
                 ' Var_ControlSource2, ignoring case.
@@ -585,7 +585,7 @@ Friend Class AU1x8407
 #End Region
 
         'Retour à la classe de base
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.IsReady)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -619,15 +619,15 @@ Friend Class AU1x8407
             'tâches génériques avant l'exécution du code spécifique
             Dim myReadyState As AssignedUnit.ReadyState
             myReadyState = My.Component.TestComplete.CommonTasks()
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On DontUnderstand, the Office files in the working folder are still closed
                 ' before returning. If that close fails, its own state is returned instead of the
                 ' original one.
-                If myReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.DontUnderstand Then
+                If myReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     'Fermer les clients OFFICE dans le répertoire TEMP\~OFFICE
                     Dim myReadyState2 As AssignedUnit.ReadyState
                     myReadyState2 = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-                    If myReadyState2.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+                    If myReadyState2.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 #Region " traces "
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
 #End Region
@@ -656,7 +656,7 @@ Friend Class AU1x8407
             myReadyState = My.Component.TestComplete.CloseOtherFiles()
             ' Returning here also skips RestoreParamUser, the working-folder close and the final
             ' folder tasks below.
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 #Region " traces "
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
 #End Region
@@ -669,7 +669,7 @@ Friend Class AU1x8407
 
             'fermer les clients OFFICE dans le répertoire TEMP\~OFFICE
             myReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 #Region " traces "
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
 #End Region

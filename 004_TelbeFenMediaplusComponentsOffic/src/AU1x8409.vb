@@ -65,13 +65,13 @@ Friend Class AU1x8409
             Dim readyState As Client.Plugin.Base.AssignedUnit.ReadyState
 
             ' Chargement des ressources de l'unit technique
-            readyState = Component.PreInit.initAU(Resources)
+            readyState = My.Component.PreInit.initAU(Resources)
             If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return readyState
             End If
 
             'Teste si l'application en cours peut accepter l'UT
-            readyState = Component.PreInit.IsValidApplication()
+            readyState = My.Component.PreInit.IsValidApplication()
             If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return readyState
@@ -81,16 +81,16 @@ Friend Class AU1x8409
             commonTools.emptyTheFolder(Paths.WorkingFolder)
 
             ' Sauvegarde des paramètres de la base utilisateur dans une variable globale
-            Component.PreInit.SaveRegistryValues(userParameters)
+            My.Component.PreInit.SaveRegistryValues(userParameters)
 
             'Tâches communes à tous les unités techniques
-            Component.PreInit.CommonTasks()
+            My.Component.PreInit.CommonTasks()
 
             'Sauvegarde des parametres de la base utilisateur
-            Component.PreInit.SaveParamUser(userParameters)
+            My.Component.PreInit.SaveParamUser(userParameters)
 
             'Tâches communes de finalisation
-            Component.PreInit.FinalTasks(userParameters)
+            My.Component.PreInit.FinalTasks(userParameters)
 
         Catch ex As WindowsApplicationException
             ' Exceptions already of this type are rethrown unchanged, so they keep their own
@@ -118,37 +118,37 @@ Friend Class AU1x8409
     ' Le numéro pouvant être défini par code est compris entre 1 et 999
     Overrides Function Init() As AssignedUnit.ReadyState
         TraceHelp.DebutTrace(Me.GetType().ToString, "Init")
-        Dim fichierSource As Component.FileInfos
+        Dim fichierSource As Client.Plugin.Base.Component.FileInfos
 
         Try
 
             'Actions préalables
             Dim readyState As Client.Plugin.Base.AssignedUnit.ReadyState
-            readyState = Component.Init.CommonTasks(Component.Resources.AuResources)
+            readyState = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
             If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "Init")
                 Return readyState
             End If
 
             ' Copy the working file
-            Dim dossierSource As New Component.FolderInfos
+            Dim dossierSource As New Client.Plugin.Base.Component.FolderInfos
             dossierSource.SourceFolder = Paths.SourceFilePath
             dossierSource.DestinationFolder = Paths.WorkingFolder
 
             ' The source and destination names come from resources. The destination key is
             ' used again, through Paths, to open the database in Init and to close it in
             ' TestComplete.
-            fichierSource = New Component.FileInfos(Component.Resources.AuResources.GetStringValue("File_SourceName_1"), Component.Resources.AuResources.GetStringValue("File_DestinationName_1"))
+            fichierSource = New Client.Plugin.Base.Component.FileInfos(My.Component.Resources.AuResources.GetStringValue("File_SourceName_1"), My.Component.Resources.AuResources.GetStringValue("File_DestinationName_1"))
             dossierSource.FileInfosList.Add(fichierSource)
             ' The working copy must exist before it is opened. Init opens it right after this,
             ' non-exclusively and with an empty password.
             FileSystem.FileCopy(dossierSource, False)
 
             'Open the working file
-            ApplicationManager.Application.OpenCurrentDatabase(Paths("File_DestinationName_1"), False, "")
+            My.Component.ApplicationManager.Application.OpenCurrentDatabase(Paths("File_DestinationName_1"), False, "")
 
             ' Tâches effectuées en fin de phase Init
-            Component.Init.FinalTasks()
+            My.Component.Init.FinalTasks()
 
         Catch ex As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString, "Init")
@@ -177,7 +177,7 @@ Friend Class AU1x8409
         Try
             Dim readyState As Client.Plugin.Base.AssignedUnit.ReadyState
             ' Tâches principales préalables
-            readyState = Component.InitComplete.CommonTasks()
+            readyState = My.Component.InitComplete.CommonTasks()
             If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "InitComplete")
                 Return readyState
@@ -185,16 +185,16 @@ Friend Class AU1x8409
 
             ' The form is selected in the database window before it is opened in design view
             ' for the learner.
-            ApplicationManager.Application.DoCmd.SelectObject(Microsoft.Office.Interop.Access.AcObjectType.acForm, Component.Resources.AuResources.GetStringValue("Var_Form"), True)
+            My.Component.ApplicationManager.Application.DoCmd.SelectObject(Microsoft.Office.Interop.Access.AcObjectType.acForm, My.Component.Resources.AuResources.GetStringValue("Var_Form"), True)
 
             'Open the form (design view)
-            ApplicationManager.Application.DoCmd.OpenForm(Component.Resources.AuResources.GetStringValue("Var_Form"), AcFormView.acDesign, , , AcFormOpenDataMode.acFormPropertySettings, AcWindowMode.acWindowNormal)
+            My.Component.ApplicationManager.Application.DoCmd.OpenForm(My.Component.Resources.AuResources.GetStringValue("Var_Form"), AcFormView.acDesign, , , AcFormOpenDataMode.acFormPropertySettings, AcWindowMode.acWindowNormal)
 
             'init field table
-            initFieldTable = commonTools.getFields(Component.Resources.AuResources.GetStringValue("Var_Table"), Tools.Common.paramField.name, True)
+            initFieldTable = commonTools.getFields(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Tools.Common.paramField.name, True)
 
             ' Tâches effectuées avant la livraison de l'UT à l'apprenant
-            readyState = Component.InitComplete.FinalTasks()
+            readyState = My.Component.InitComplete.FinalTasks()
             If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "InitComplete")
                 Return readyState
@@ -224,54 +224,54 @@ Friend Class AU1x8409
         Try
             Dim readyState As Client.Plugin.Base.AssignedUnit.ReadyState
             ' Tâches principales préalables
-            readyState = Component.PreTest.CommonTasks()
+            readyState = My.Component.PreTest.CommonTasks()
             If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return readyState
             End If
 
             'Activation de l'application en cours
-            ApplicationManager.Activate()
+            My.Component.ApplicationManager.Activate()
 
             ' Each check returns on its first failure, so later checks can assume the
             ' database, table and form exist and the form is open and active. The learner sees
             ' only the first failing condition.
-            readyState = Component.PreTest.IsDatabaseOpened(Paths("File_DestinationName_1"), Paths)
+            readyState = My.Component.PreTest.IsDatabaseOpened(Paths("File_DestinationName_1"), Paths)
             If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return readyState
             End If
 
             'check the existence of the table
-            readyState = Component.PreTest.isObjectExist(Component.Resources.AuResources.GetStringValue("Var_Table"), AcObjectType.acTable)
+            readyState = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Table"), AcObjectType.acTable)
             If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return readyState
             End If
 
             'check the existence of the form
-            readyState = Component.PreTest.isObjectExist(Component.Resources.AuResources.GetStringValue("Var_Form"), AcObjectType.acForm)
+            readyState = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Form"), AcObjectType.acForm)
             If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return readyState
             End If
 
             'Vérifie l'ouverture du form dans l'application
-            readyState = Component.PreTest.isObjectOpened(Component.Resources.AuResources.GetStringValue("Var_Form"), AcObjectType.acForm)
+            readyState = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("Var_Form"), AcObjectType.acForm)
             If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return readyState
             End If
 
             'Vérifie que le form est activé
-            readyState = Component.PreTest.isObjectActivated(Component.Resources.AuResources.GetStringValue("Var_Form"), AcObjectType.acForm)
+            readyState = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("Var_Form"), AcObjectType.acForm)
             If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return readyState
             End If
 
             'Vérifie si l'application fonctionne correctement
-            readyState = Component.PreTest.IsInEditMode(False)
+            readyState = My.Component.PreTest.IsInEditMode(False)
             If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return readyState
@@ -279,35 +279,35 @@ Friend Class AU1x8409
 
 
             'check the path
-            readyState = Component.PreTest.IsValidMode(Component.Resources.AuResources.GetStringValue("Var_Table"), AcObjectType.acTable)
+            readyState = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Table"), AcObjectType.acTable)
             If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return readyState
             End If
 
             'check the path
-            readyState = Component.PreTest.IsValidMode(Component.Resources.AuResources.GetStringValue("Var_Form"), AcObjectType.acForm)
+            readyState = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Form"), AcObjectType.acForm)
             If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return readyState
             End If
 
             'check the validity of the source form
-            readyState = Component.PreTest.SourceFormOK(Component.Resources.AuResources.GetStringValue("Var_Form"), Component.Resources.AuResources.GetStringValue("Var_Table"))
+            readyState = My.Component.PreTest.SourceFormOK(My.Component.Resources.AuResources.GetStringValue("Var_Form"), My.Component.Resources.AuResources.GetStringValue("Var_Table"))
             If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return readyState
             End If
 
             'check the validity of the field table
-            readyState = Component.PreTest.FieldTableOK(Component.Resources.AuResources.GetStringValue("Var_Table"), initFieldTable)
+            readyState = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("Var_Table"), initFieldTable)
             If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return readyState
             End If
 
             ' Tâches effectuées en fin de phase PreTest
-            readyState = Component.PreTest.FinalTasks()
+            readyState = My.Component.PreTest.FinalTasks()
             If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return readyState
@@ -344,13 +344,13 @@ Friend Class AU1x8409
 
             ' The Access Forms collection holds only open forms. This lookup depends on
             ' PreTest having confirmed the form is open and active.
-            myForm = ApplicationManager.Application.Forms(Component.Resources.AuResources.GetStringValue("Var_Form"))
+            myForm = My.Component.ApplicationManager.Application.Forms(My.Component.Resources.AuResources.GetStringValue("Var_Form"))
             count = countComboBox(myForm, myCombo, labelOK)
 
             ' Each failed check still returns Ok, because grading did run. The learner sees
             ' the failure through the message, and the score is left untouched.
             If count = 0 Then
-                result.Message = Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_SRF")
                 Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
@@ -358,7 +358,7 @@ Friend Class AU1x8409
             ' Two or more lists fail the exercise before any property is read, since only one
             ' list can be graded.
             If count > 1 Then
-                result.Message = Component.Resources.AuResources.GetStringValue("Html_Response_B")
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_B")
                 Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
@@ -368,8 +368,8 @@ Friend Class AU1x8409
             ' case-sensitive, so the text must read "FROM" in upper case, followed by one
             ' space and the table name. This line is reached only when exactly one list was
             ' found, so myCombo is set.
-            If myCombo.RowSource.Replace("[", "").IndexOf("FROM " + Component.Resources.AuResources.GetStringValue("Var_SourceListTable")) = -1 Then
-                result.Message = Component.Resources.AuResources.GetStringValue("Html_Response_C")
+            If myCombo.RowSource.Replace("[", "").IndexOf("FROM " + My.Component.Resources.AuResources.GetStringValue("Var_SourceListTable")) = -1 Then
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_C")
                 Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
@@ -377,16 +377,16 @@ Friend Class AU1x8409
             ' Unlike the table check, brackets are kept here, so the field must appear in the
             ' fully bracketed form [table].[field]. A bare or half-bracketed field name fails
             ' this check.
-            If myCombo.RowSource.IndexOf("[" + Component.Resources.AuResources.GetStringValue("Var_SourceListTable") + "].[" + Component.Resources.AuResources.GetStringValue("Var_SourceListField") + "]") = -1 Then
-                result.Message = Component.Resources.AuResources.GetStringValue("Html_Response_D")
+            If myCombo.RowSource.IndexOf("[" + My.Component.Resources.AuResources.GetStringValue("Var_SourceListTable") + "].[" + My.Component.Resources.AuResources.GetStringValue("Var_SourceListField") + "]") = -1 Then
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_D")
                 TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_D")
                 Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' The whole control source must equal the expected field name, ignoring case only.
             ' Any extra text around the name fails.
-            If myCombo.ControlSource.ToLower() <> Component.Resources.AuResources.GetStringValue("Var_StoredField").ToLower() Then
-                result.Message = Component.Resources.AuResources.GetStringValue("Html_Response_E")
+            If myCombo.ControlSource.ToLower() <> My.Component.Resources.AuResources.GetStringValue("Var_StoredField").ToLower() Then
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_E")
                 TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_E")
                 Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
@@ -395,7 +395,7 @@ Friend Class AU1x8409
             ' fully correct. The flag reports any matching label in the detail section, not
             ' one tied to the list.
             If labelOK = False Then
-                result.Message = Component.Resources.AuResources.GetStringValue("Html_Response_F")
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_F")
                 TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_F")
                 Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
@@ -403,7 +403,7 @@ Friend Class AU1x8409
             ' Si tous les tests ont été validés, le score est automatiquement a 100%
             result.Score = 100
             ' The score is set to 100 only on this path, after every check has passed.
-            result.Message = Component.Resources.AuResources.HtmlWellDone
+            result.Message = My.Component.Resources.AuResources.HtmlWellDone
 
         Catch ex As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString, "Test")
@@ -445,7 +445,7 @@ Friend Class AU1x8409
                 End If
                 ' Controls with type code 100 are cast to Label. Their caption must equal
                 ' Var_LabelList, compared ignoring case.
-                If commonTools.getControlType(form.Section(AcSection.acDetail).Controls(index)) = 100 AndAlso CType(form.Section(AcSection.acDetail).Controls(index), Microsoft.Office.Interop.Access.Label).Caption.ToLower() = Component.Resources.AuResources.GetStringValue("Var_LabelList").ToLower() Then
+                If commonTools.getControlType(form.Section(AcSection.acDetail).Controls(index)) = 100 AndAlso CType(form.Section(AcSection.acDetail).Controls(index), Microsoft.Office.Interop.Access.Label).Caption.ToLower() = My.Component.Resources.AuResources.GetStringValue("Var_LabelList").ToLower() Then
                     hasLabelCorrect = True
                 End If
             Next
@@ -467,13 +467,13 @@ Friend Class AU1x8409
         Try
             Dim readyState As Client.Plugin.Base.AssignedUnit.ReadyState
             ' Tâches principales préalables
-            readyState = Component.TestComplete.CommonTasks()
+            readyState = My.Component.TestComplete.CommonTasks()
             If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Working-folder files are closed only for a Stop state. Any other non-Ok
                 ' state returns at once and leaves them open.
-                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Stop Then
+                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     ' Fermeture de toutes les instances des fichiers JALRALOR (uniquement effectué si le test à été effectué jusqu'à la fin)
-                    Dim state = Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
+                    Dim state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                         Return state
@@ -484,14 +484,14 @@ Friend Class AU1x8409
             End If
 
             'Tâches communes à tous les unités techniques
-            Component.TestComplete.RestoreParamDatabase(userParameters)
+            My.Component.TestComplete.RestoreParamDatabase(userParameters)
 
             ' Fermeture du fichier de travail
-            Component.TestComplete.CloseWorkingFile(Paths("File_DestinationName_1"), Paths)
+            My.Component.TestComplete.CloseWorkingFile(Paths("File_DestinationName_1"), Paths)
 
 
             'close another file
-            readyState = Component.TestComplete.CloseOtherFiles()
+            readyState = My.Component.TestComplete.CloseOtherFiles()
             ' A failure here returns before user settings are restored and before the
             ' working-folder files are closed.
             If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
@@ -500,11 +500,11 @@ Friend Class AU1x8409
             End If
 
             ' Tâches communes à tous les unités techniques
-            Component.TestComplete.RestoreParamUser(userParameters)
+            My.Component.TestComplete.RestoreParamUser(userParameters)
 
 
             ' Fermeture de toutes les instances des fichiers JALRALOR (uniquement effectué si le test a été effectué jusqu'à la fin)
-            readyState = Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
+            readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
             ' finalTasks runs only after every file in the working folder has closed
             ' successfully.
             If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
@@ -513,7 +513,7 @@ Friend Class AU1x8409
             End If
 
             'Tâches communes de finalisation
-            Component.TestComplete.finalTasks(Paths.WorkingFolder)
+            My.Component.TestComplete.finalTasks(Paths.WorkingFolder)
 
         Catch ex As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")

@@ -69,13 +69,13 @@ Friend Class AU1x8412
 
         Try
             Dim resultPreInit As AssignedUnit.ReadyState = My.Component.PreInit.initAU(Me.Resources)
-            If resultPreInit.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If resultPreInit.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Return resultPreInit
             End If
 
             ' Check if the application can run
             resultPreInit = My.Component.PreInit.IsValidApplication()
-            If resultPreInit.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If resultPreInit.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return resultPreInit
             End If
@@ -117,7 +117,7 @@ Friend Class AU1x8412
         Dim x As FileInfos
         Try
             Dim resultInit As AssignedUnit.ReadyState = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
-            If resultInit.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If resultInit.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
                 Return resultInit
             End If
@@ -162,7 +162,7 @@ Friend Class AU1x8412
             ' skips the base InitComplete. FinTrace is called before every such exit so that the
             ' trace stays paired.
             Dim resultInitComplete As AssignedUnit.ReadyState = My.Component.InitComplete.CommonTasks()
-            If resultInitComplete.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If resultInitComplete.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return resultInitComplete
             End If
@@ -178,7 +178,7 @@ Friend Class AU1x8412
             initFieldTable = common.getFields(My.Component.Resources.AuResources.GetStringValue("Var_Table"), common.paramField.name, True)
 
             resultInitComplete = My.Component.InitComplete.FinalTasks()
-            If resultInitComplete.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If resultInitComplete.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return resultInitComplete
             End If
@@ -201,7 +201,7 @@ Friend Class AU1x8412
         TraceHelp.DebutTrace(Me.GetType().ToString(), "PreTest")
         Try
             Dim resultPreTest As AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks()
-            If resultPreTest.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If resultPreTest.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return resultPreTest
             End If
@@ -211,7 +211,7 @@ Friend Class AU1x8412
 
             ' Check if the Database is opened
             resultPreTest = My.Component.PreTest.IsDatabaseOpened(Me.Paths("File_DestinationName_1"), Me.Paths)
-            If resultPreTest.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If resultPreTest.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return resultPreTest
             End If
@@ -219,12 +219,12 @@ Friend Class AU1x8412
 
             ' Check if the functional objects exist
             resultPreTest = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Table"), AcObjectType.acTable)
-            If resultPreTest.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If resultPreTest.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return resultPreTest
             End If
             resultPreTest = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Report"), AcObjectType.acReport)
-            If resultPreTest.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If resultPreTest.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return resultPreTest
             End If
@@ -232,7 +232,7 @@ Friend Class AU1x8412
 
             ' Check if the functional objects are opened
             resultPreTest = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("Var_Report"), AcObjectType.acReport)
-            If resultPreTest.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If resultPreTest.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return resultPreTest
             End If
@@ -240,7 +240,7 @@ Friend Class AU1x8412
 
             ' Check if the Source is opened
             resultPreTest = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("Var_Report"), AcObjectType.acReport)
-            If resultPreTest.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If resultPreTest.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return resultPreTest
             End If
@@ -250,7 +250,7 @@ Friend Class AU1x8412
             ' Don't test the sources in edit mode, because, sometimes, it is a violation of test criteria. 
             ' Bud sometimes, it is possible (Activity 1.8.4.5)
             resultPreTest = My.Component.PreTest.IsInEditMode(False)
-            If resultPreTest.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If resultPreTest.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return resultPreTest
             End If
@@ -258,18 +258,18 @@ Friend Class AU1x8412
 
             ' Check if the trainee doesn't cheat to improve his score
             resultPreTest = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Table"), AcObjectType.acTable)
-            If resultPreTest.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If resultPreTest.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return resultPreTest
             End If
             resultPreTest = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Report"), AcObjectType.acReport)
-            If resultPreTest.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If resultPreTest.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return resultPreTest
             End If
 
             resultPreTest = My.Component.PreTest.SourceReportOK(My.Component.Resources.AuResources.GetStringValue("Var_Report"), My.Component.Resources.AuResources.GetStringValue("Var_Table"))
-            If resultPreTest.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If resultPreTest.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return resultPreTest
 
@@ -277,7 +277,7 @@ Friend Class AU1x8412
 
             ' Do specific tasks
             resultPreTest = My.Component.PreTest.IsSectionReportExist(My.Component.Resources.AuResources.GetStringValue("Var_Report"), AcSection.acHeader)
-            If resultPreTest.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If resultPreTest.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return resultPreTest
             End If
@@ -285,14 +285,14 @@ Friend Class AU1x8412
             ' The table's fields are compared with the list captured in InitComplete. If
             ' InitComplete did not reach that step, the list stays empty.
             resultPreTest = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("Var_Table"), initFieldTable)
-            If resultPreTest.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If resultPreTest.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return resultPreTest
             End If
 
             ' Have check just before the end of the check phase
             resultPreTest = My.Component.PreTest.FinalTasks()
-            If resultPreTest.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If resultPreTest.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return resultPreTest
             End If
@@ -341,7 +341,7 @@ Friend Class AU1x8412
             If (oSection.Height <> maRegele) Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_SRF")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.Ok)
             End If
             result.Score = 100
             result.Message = My.Component.Resources.AuResources.HtmlWellDone
@@ -359,7 +359,7 @@ Friend Class AU1x8412
 
         End Try
         TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As AssignedUnit.ReadyState
@@ -369,10 +369,10 @@ Friend Class AU1x8412
             ' Do commun tasks for any level           *
             '*****************************************
             Dim res As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks()
-            If res.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ready Then
-                If (res.ReadyState = AssignedUnit.ReadyState.enuReadyState.Deferred) Then
+            If res.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
+                If (res.ReadyState = AssignedUnit.ReadyState.enuReadyState.Ko) Then
                     Dim resultTest As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
-                    If (resultTest.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ready) Then
+                    If (resultTest.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok) Then
                         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return (resultTest)
                     End If
@@ -393,7 +393,7 @@ Friend Class AU1x8412
             ' save the registry modifications         *
             '*****************************************
             res = My.Component.TestComplete.CloseOtherFiles()
-            If res.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If res.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return res
             End If
@@ -401,7 +401,7 @@ Friend Class AU1x8412
             My.Component.TestComplete.RestoreParamUser(userParameters)
             ' Check that all the Open file in the product's folders are closed
             res = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
-            If (res.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ready) Then
+            If (res.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return (res)
             End If

@@ -32,12 +32,12 @@ Friend Class AU1x8413
             Dim myReadyState As AssignedUnit.ReadyState
 
             myReadyState = My.Component.PreInit.initAU(Me.Resources)
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return myReadyState
             End If
 
             myReadyState = My.Component.PreInit.IsValidApplication
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return myReadyState
             End If
@@ -82,7 +82,7 @@ Friend Class AU1x8413
             Dim myReadyState As AssignedUnit.ReadyState
 
             myReadyState = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return myReadyState
             End If
@@ -134,7 +134,7 @@ Friend Class AU1x8413
             Dim myReadyState As AssignedUnit.ReadyState
 
             myReadyState = My.Component.InitComplete.CommonTasks()
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return myReadyState
             End If
@@ -149,7 +149,7 @@ Friend Class AU1x8413
             initFieldTable = common.getFields(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Tools.Common.paramField.name, True)
 
             myReadyState = My.Component.InitComplete.FinalTasks()
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return myReadyState
             End If
@@ -186,7 +186,7 @@ Friend Class AU1x8413
             Dim myReadyState As AssignedUnit.ReadyState
 
             myReadyState = My.Component.PreTest.CommonTasks()
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
@@ -198,55 +198,55 @@ Friend Class AU1x8413
 
             'Vérifier que la base de travail est bien celle prévue
             myReadyState = My.Component.PreTest.IsDatabaseOpened(Me.Paths.Item("File_DestinationName_1"), Me.Paths())
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
 
             myReadyState = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Table"), AcObjectType.acTable)
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
 
             myReadyState = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Report"), AcObjectType.acReport)
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
 
             myReadyState = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("Var_Report"), AcObjectType.acReport)
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
 
             myReadyState = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("Var_Report"), AcObjectType.acReport)
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
 
             myReadyState = My.Component.PreTest.IsInEditMode(False)
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
 
             myReadyState = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Table"), AcObjectType.acTable)
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
 
             myReadyState = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Report"), AcObjectType.acReport)
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
 
             myReadyState = My.Component.PreTest.SourceReportOK(My.Component.Resources.AuResources.GetStringValue("Var_Report"), My.Component.Resources.AuResources.GetStringValue("Var_Table"))
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
@@ -254,7 +254,7 @@ Friend Class AU1x8413
             ' Guarantees the group level 1 header exists. Test reads that section with no check of
             ' its own.
             myReadyState = My.Component.PreTest.isSectionReportExist(My.Component.Resources.AuResources.GetStringValue("Var_Report"), AcSection.acGroupLevel1Header)
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
@@ -262,13 +262,13 @@ Friend Class AU1x8413
             ' Compares against the snapshot taken in InitComplete, so a changed set of table
             ' fields is caught here rather than graded.
             myReadyState = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("Var_Table"), initFieldTable)
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
 
             myReadyState = My.Component.PreTest.FinalTasks()
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
@@ -320,15 +320,15 @@ Friend Class AU1x8413
             If nbLine = 0 Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             ElseIf nbLine > 1 Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             ElseIf oLine.Height <> 0 Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             Else
                 result.Score = 100
                 result.Message = My.Component.Resources.AuResources.HtmlWellDone
@@ -349,7 +349,7 @@ Friend Class AU1x8413
         End Try
 
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -362,13 +362,13 @@ Friend Class AU1x8413
             Dim myReadyState As AssignedUnit.ReadyState
 
             myReadyState = My.Component.TestComplete.CommonTasks()
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On Cancel, the files in the working folder are still closed. If that closing
                 ' fails, its state is returned instead of Cancel.
-                If myReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Cancel Then
+                If myReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim closeReadyState As AssignedUnit.ReadyState
                     closeReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
-                    If closeReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+                    If closeReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return closeReadyState
                     End If
@@ -383,7 +383,7 @@ Friend Class AU1x8413
             My.Component.TestComplete.CloseWorkingFile(Me.Paths.Item("File_DestinationName_1"), Me.Paths)
 
             myReadyState = My.Component.TestComplete.CloseOtherFiles
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return myReadyState
             End If
@@ -395,7 +395,7 @@ Friend Class AU1x8413
             ' The final sweep of the working folder runs after every restore. finalTasks is
             ' reached only if this sweep returns OK.
             myReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return myReadyState
             End If
@@ -435,7 +435,7 @@ Friend Class AU1x8413
             Tools.TraceHelp.DebutTrace(Me.GetType.ToString, "countLine")
             ' The index runs from 0 to Count - 1. With no controls the body never runs.
             For x = 0 To section.Controls.Count - 1
-                If common.getControlType(section.Controls.Item(x)) = Tools.Common.enuObjectType.acLine Then
+                If common.getControlType(section.Controls.Item(x)) = AcControlType.acLine Then
                     Line = section.Controls.Item(x)
                     i = i + 1
                 End If

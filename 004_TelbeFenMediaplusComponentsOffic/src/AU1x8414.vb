@@ -61,20 +61,20 @@ Friend Class AU1x8414
         End Set
     End Property
 
-    Public Overrides Function PreInit() As ReadyState
+    Public Overrides Function PreInit() As AssignedUnit.ReadyState
         TraceHelp.DebutTrace(Me.GetType.ToString, "PreInit")
 
         Try
             'Initialisation des propriétés de l'ActivityFactory
-            Dim state As AssignedUnit.ReadyState = Component.PreInit.initAU(Resources)
+            Dim state As AssignedUnit.ReadyState = My.Component.PreInit.initAU(Resources)
             ' The working folder and settings are untouched when this returns early.
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return state
             End If
 
             ' Vérification de l'application
-            state = Component.PreInit.IsValidApplication
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            state = My.Component.PreInit.IsValidApplication
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return state
             End If
@@ -84,10 +84,10 @@ Friend Class AU1x8414
             common.emptyTheFolder(Paths.WorkingFolder)
             ' These saves must happen before the exercise changes anything, since TestComplete
             ' restores from them.
-            Component.PreInit.SaveRegistryValues(userParameters)
-            Component.PreInit.CommonTasks()
-            Component.PreInit.SaveParamUser(userParameters)
-            Component.PreInit.FinalTasks(userParameters)
+            My.Component.PreInit.SaveRegistryValues(userParameters)
+            My.Component.PreInit.CommonTasks()
+            My.Component.PreInit.SaveParamUser(userParameters)
+            My.Component.PreInit.FinalTasks(userParameters)
         Catch webEx As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
             Throw
@@ -104,34 +104,34 @@ Friend Class AU1x8414
 
     End Function
 
-    Public Overrides Function Init() As ReadyState
+    Public Overrides Function Init() As AssignedUnit.ReadyState
 
         TraceHelp.DebutTrace(Me.GetType.ToString, "Init")
 
-        Dim objFileInfos As Component.FileInfos
+        Dim objFileInfos As Client.Plugin.Base.Component.FileInfos
         Try
-            Dim state As AssignedUnit.ReadyState = Component.Init.CommonTasks(Resources.AuResources)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            Dim state As AssignedUnit.ReadyState = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "Init")
-                Return CType(state, ReadyState)
+                Return CType(state, AssignedUnit.ReadyState)
             End If
 
-            Dim objFolderInfos As New Component.FolderInfos()
+            Dim objFolderInfos As New Client.Plugin.Base.Component.FolderInfos()
             objFolderInfos.SourceFolder = Paths.SourceFilePath 'Répertoire source	 
             objFolderInfos.DestinationFolder = Paths.WorkingFolder 'Répertoire destination
 
-            objFileInfos = New Component.FileInfos( _
-                Resources.AuResources.GetStringValue("File_SourceName_1"), _
-                Resources.AuResources.GetStringValue("File_DestinationName_1"))
+            objFileInfos = New Client.Plugin.Base.Component.FileInfos( _
+                My.Component.Resources.AuResources.GetStringValue("File_SourceName_1"), _
+                My.Component.Resources.AuResources.GetStringValue("File_DestinationName_1"))
             objFolderInfos.FileInfosList.Add(objFileInfos) 'référence du fichier
             ' The copy must finish before the working database is opened from the destination
             ' path. It is opened non-exclusively (Exclusive = False).
-            Component.FileSystem.FileCopy(objFolderInfos, False)
+            Client.Plugin.Base.Component.FileSystem.FileCopy(objFolderInfos, False)
 
             ' ouvre le nouveau fichier de travail 
-            ApplicationManager.Application.OpenCurrentDatabase(Paths("File_DestinationName_1"), False, "")
+            My.Component.ApplicationManager.Application.OpenCurrentDatabase(Paths("File_DestinationName_1"), False, "")
 
-            Component.Init.FinalTasks()
+            My.Component.Init.FinalTasks()
 
         Catch webEx As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
@@ -152,33 +152,33 @@ Friend Class AU1x8414
 
     End Function
 
-    Public Overrides Function InitComplete() As ReadyState
+    Public Overrides Function InitComplete() As AssignedUnit.ReadyState
         TraceHelp.DebutTrace(Me.GetType.ToString, "InitComplete")
 
         Try
-            Dim state As AssignedUnit.ReadyState = Component.InitComplete.CommonTasks()
+            Dim state As AssignedUnit.ReadyState = My.Component.InitComplete.CommonTasks()
             ' The report is selected and opened in design view only once the common tasks
             ' report Ready.
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return state
             End If
             ' Selection du rapport
-            ApplicationManager.Application.DoCmd.SelectObject(Microsoft.Office.Interop.Access.AcObjectType.acReport, _
-                                                              Resources.AuResources.GetStringValue("Var_Report"), _
+            My.Component.ApplicationManager.Application.DoCmd.SelectObject(Microsoft.Office.Interop.Access.AcObjectType.acReport, _
+                                                              My.Component.Resources.AuResources.GetStringValue("Var_Report"), _
                                                               True)
             ' Modification du rapport
-            ApplicationManager.Application.DoCmd.OpenReport(Resources.AuResources.GetStringValue("Var_Report"), _
+            My.Component.ApplicationManager.Application.DoCmd.OpenReport(My.Component.Resources.AuResources.GetStringValue("Var_Report"), _
                                                             Microsoft.Office.Interop.Access.AcView.acViewDesign, , , _
                                                             Microsoft.Office.Interop.Access.AcWindowMode.acWindowNormal)
 
             ' This snapshot of the table's field names is taken right after the report opens
             ' and before the learner works. FieldTableOK in PreTest compares the table against
             ' it, so it has to stay in this phase.
-            initFieldTable = common.getFields(Resources.AuResources.GetStringValue("Var_Table"), Tools.Common.paramField.name, True)
+            initFieldTable = common.getFields(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Tools.Common.paramField.name, True)
 
-            state = Component.InitComplete.FinalTasks()
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            state = My.Component.InitComplete.FinalTasks()
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return state
             End If
@@ -204,105 +204,105 @@ Friend Class AU1x8414
     ''' Checks run in order and the first non-Ready state is returned as is. The open, section
     ''' and control checks cover the lookups Test makes.
     ''' </summary>
-    Public Overrides Function PreTest() As ReadyState
+    Public Overrides Function PreTest() As AssignedUnit.ReadyState
         TraceHelp.DebutTrace(Me.GetType.ToString, "PreTest")
 
         Try
-            Dim state As AssignedUnit.ReadyState = Component.PreTest.CommonTasks()
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            Dim state As AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks()
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
-            ApplicationManager.Activate()
+            My.Component.ApplicationManager.Activate()
             ' Vérification que le fichier est ouvert
-            state = Component.PreTest.IsDatabaseOpened(Paths("File_DestinationName_1"), Paths)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            state = My.Component.PreTest.IsDatabaseOpened(Paths("File_DestinationName_1"), Paths)
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
             ' Vérifie que la table existe
-            state = Component.PreTest.isObjectExist(Resources.AuResources.GetStringValue("Var_Table"), _
+            state = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Table"), _
                                                         Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
             ' Vérifie que le rapport existe
-            state = Component.PreTest.isObjectExist(Resources.AuResources.GetStringValue("Var_Report"), _
+            state = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Report"), _
                                                         Microsoft.Office.Interop.Access.AcObjectType.acReport)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
             ' Vérifie que le rapport est ouvert
-            state = Component.PreTest.isObjectOpened(Resources.AuResources.GetStringValue("Var_Report"), _
+            state = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("Var_Report"), _
                                                         Microsoft.Office.Interop.Access.AcObjectType.acReport)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
             ' Vérifie que le rapport est activé
-            state = Component.PreTest.isObjectActivated(Resources.AuResources.GetStringValue("Var_Report"), _
+            state = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("Var_Report"), _
                                                         Microsoft.Office.Interop.Access.AcObjectType.acReport)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
             ' Runs only after the report has been found open and activated above.
-            state = Component.PreTest.IsInEditMode(False)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            state = My.Component.PreTest.IsInEditMode(False)
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
-            state = Component.PreTest.IsValidMode(Resources.AuResources.GetStringValue("Var_Table"), _
+            state = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Table"), _
                                                        Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
-            state = Component.PreTest.IsValidMode(Resources.AuResources.GetStringValue("Var_Report"), _
+            state = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Report"), _
                                                        Microsoft.Office.Interop.Access.AcObjectType.acReport)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
             ' Vérifie que le rapport source est correctement créé
-            state = Component.PreTest.SourceReportOK(Resources.AuResources.GetStringValue("Var_Report"), _
-                                                          Resources.AuResources.GetStringValue("Var_Table"))
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            state = My.Component.PreTest.SourceReportOK(My.Component.Resources.AuResources.GetStringValue("Var_Report"), _
+                                                          My.Component.Resources.AuResources.GetStringValue("Var_Table"))
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
             ' Vérifie que la section existe dans le rapport
-            state = Component.PreTest.isSectionReportExist(Resources.AuResources.GetStringValue("Var_Report"), _
+            state = My.Component.PreTest.isSectionReportExist(My.Component.Resources.AuResources.GetStringValue("Var_Report"), _
                                                                 Microsoft.Office.Interop.Access.AcSection.acGroupLevel1Header)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
             ' Vérifie que la zone de texte existe dans la section
-            state = Component.PreTest.isControlExist(Resources.AuResources.GetStringValue("Var_Report"), _
+            state = My.Component.PreTest.isControlExist(My.Component.Resources.AuResources.GetStringValue("Var_Report"), _
                                                           Microsoft.Office.Interop.Access.AcSection.acGroupLevel1Header, _
-                                                          Resources.AuResources.GetStringValue("Var_TextBoxName"), _
+                                                          My.Component.Resources.AuResources.GetStringValue("Var_TextBoxName"), _
                                                           Microsoft.Office.Interop.Access.AcControlType.acTextBox)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
             ' Vérifie les champs de la table
-            state = Component.PreTest.FieldTableOK(Resources.AuResources.GetStringValue("Var_Table"), _
+            state = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("Var_Table"), _
                                                         initFieldTable)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
-            state = Component.PreTest.FinalTasks()
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            state = My.Component.PreTest.FinalTasks()
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
@@ -324,19 +324,19 @@ Friend Class AU1x8414
 
     End Function
 
-    Public Overrides Function Test(ByRef result As Interfaces.AssignedUnit.Result) As ReadyState
+    Public Overrides Function Test(ByRef result As Client.Plugin.Interfaces.AssignedUnit.Result) As AssignedUnit.ReadyState
         Dim lngWidthText As Single = 0
         ' The result is replaced first, so the caller's object is never reused, even when an
         ' exception follows.
-        result = New Interfaces.AssignedUnit.Result()
+        result = New Client.Plugin.Interfaces.AssignedUnit.Result()
         TraceHelp.DebutTrace(Me.GetType.ToString(), "Test")
         Try
             ' Access's Reports collection holds only open reports, so this lookup relies on
             ' InitComplete having opened the report. A missing section or control makes the
             ' indexers throw, and that is wrapped as a test error below.
             Dim actControl As Microsoft.Office.Interop.Access.TextBox = _
-           (CType(ApplicationManager.Application.Reports(Resources.AuResources.GetStringValue("Var_Report")), _
-           Microsoft.Office.Interop.Access.Report).Section(Microsoft.Office.Interop.Access.AcSection.acGroupLevel1Header).Controls(Resources.AuResources.GetStringValue( _
+           (CType(My.Component.ApplicationManager.Application.Reports(My.Component.Resources.AuResources.GetStringValue("Var_Report")), _
+           Microsoft.Office.Interop.Access.Report).Section(Microsoft.Office.Interop.Access.AcSection.acGroupLevel1Header).Controls(My.Component.Resources.AuResources.GetStringValue( _
                                                                                  "Var_TextBoxName")))
 
             ' RegionInfo.CurrentRegion follows the current culture of the machine running the
@@ -354,12 +354,12 @@ Friend Class AU1x8414
                 ' A wrong width is still returned as Ready, because the state only says the
                 ' test ran. Failure shows through the message alone, with Score left as the
                 ' new Result set it.
-                result.Message = Resources.AuResources.GetStringValue("Html_Response_SRF")
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_SRF")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             Else
                 result.Score = 100
-                result.Message = Resources.AuResources.HtmlWellDone
+                result.Message = My.Component.Resources.AuResources.HtmlWellDone
             End If
 
         Catch ex As WindowsApplicationException
@@ -379,22 +379,22 @@ Friend Class AU1x8414
 
         ' Reached only on the passing branch, after Score is set to 100.
         TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Ok")
-        Return New ReadyState(ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
-    Public Overrides Function TestComplete() As ReadyState
+    Public Overrides Function TestComplete() As AssignedUnit.ReadyState
         'Ferme tous les documents ouverts 
         TraceHelp.DebutTrace(Me.GetType.ToString, "TestComplete")
 
         Try
-            Dim state As AssignedUnit.ReadyState = Component.TestComplete.CommonTasks()
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
-                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.NeedClose Then
+            Dim state As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks()
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     ' On NeedClose, files in the working folder are closed first and a failure
                     ' there takes priority. Otherwise the original NeedClose state is returned
                     ' and no settings are restored.
-                    Dim closeState As AssignedUnit.ReadyState = Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-                    If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                    Dim closeState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
+                    If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return closeState
                     End If
@@ -403,28 +403,28 @@ Friend Class AU1x8414
                 Return state
             End If
             ' Restauration des paramétres d'origine de la base de données
-            Component.TestComplete.RestoreParamDatabase(userParameters)
+            My.Component.TestComplete.RestoreParamDatabase(userParameters)
             ' ferme le fichier de travail
-            Component.TestComplete.CloseWorkingFile(Paths("File_DestinationName_1"), Paths)
+            My.Component.TestComplete.CloseWorkingFile(Paths("File_DestinationName_1"), Paths)
 
             ' A failure here returns before the user settings are restored.
-            state = Component.TestComplete.CloseOtherFiles()
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            state = My.Component.TestComplete.CloseOtherFiles()
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return state
             End If
 
             ' Restauration des paramétres d'origine de l'utilisateur
-            Component.TestComplete.RestoreParamUser(userParameters)
+            My.Component.TestComplete.RestoreParamUser(userParameters)
 
-            state = Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return state
             End If
 
             ' Reached only if every close above returned Ready.
-            Component.TestComplete.finalTasks(Paths.WorkingFolder)
+            My.Component.TestComplete.finalTasks(Paths.WorkingFolder)
 
         Catch webEx As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

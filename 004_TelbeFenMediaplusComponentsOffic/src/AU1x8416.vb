@@ -170,7 +170,7 @@ Friend Class AU1x8416
             My.Component.ApplicationManager.Application.DoCmd.OpenReport(My.Component.Resources.AuResources.GetStringValue("Var_Report"), AcView.acViewDesign)
 
             'Récupère les champs de la table
-            initFieldTable = commonTools.getFields(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Common.paramField.name, True)
+            initFieldTable = commonTools.getFields(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Tools.Common.paramField.name, True)
 
             stateAU = My.Component.InitComplete.FinalTasks()
             If stateAU.ReadyState <> ReadyState.EnuReadyState.Ok Then
@@ -391,7 +391,7 @@ Friend Class AU1x8416
             If stateAU.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 'ReadyState = ReadyState.Error (fonctionnement normal car l'apprenant a eu une erreur)
                 'Sinon échec réel
-                If stateAU.ReadyState = ReadyState.EnuReadyState.Error Then
+                If stateAU.ReadyState = ReadyState.EnuReadyState.Ko Then
                     ' An Error state is the normal outcome when the learner made a mistake.
                     ' Only in that case are the working-folder files still closed before
                     ' returning. Any other non-Ok state is returned at once without that

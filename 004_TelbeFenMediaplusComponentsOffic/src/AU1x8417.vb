@@ -87,11 +87,11 @@ Friend Class AU1x8417
 
             Dim state As ReadyState
             state = My.Component.PreInit.initAU(Resources)
-            If state.ReadyState <> ReadyState.EnuReadyState.ReadySuccess Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return state
             End If
             state = My.Component.PreInit.IsValidApplication
-            If state.ReadyState <> ReadyState.EnuReadyState.ReadySuccess Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return state
             End If
@@ -141,7 +141,7 @@ Friend Class AU1x8417
         Try
             Dim state As ReadyState
             state = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
-            If state.ReadyState <> ReadyState.EnuReadyState.ReadySuccess Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return state
             End If
@@ -195,7 +195,7 @@ Friend Class AU1x8417
 
             Dim state As ReadyState
             state = My.Component.InitComplete.CommonTasks()
-            If state.ReadyState <> ReadyState.EnuReadyState.ReadySuccess Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return state
             End If
@@ -207,7 +207,7 @@ Friend Class AU1x8417
             ' they are the baseline that FieldTableOK compares against in PreTest.
             initFieldTable = common.getFields(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Tools.Common.paramField.name, True)
             state = My.Component.InitComplete.FinalTasks
-            If state.ReadyState <> ReadyState.EnuReadyState.ReadySuccess Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return state
             End If
@@ -246,7 +246,7 @@ Friend Class AU1x8417
 
             Dim state As ReadyState
             state = My.Component.PreTest.CommonTasks()
-            If state.ReadyState <> ReadyState.EnuReadyState.ReadySuccess Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
@@ -256,47 +256,47 @@ Friend Class AU1x8417
             ' after all of them pass. The order moves from database, to objects, to views, to the
             ' section and control that Test reads.
             state = My.Component.PreTest.IsDatabaseOpened(Paths.Item("File_DestinationName_1"), Paths)
-            If state.ReadyState <> ReadyState.EnuReadyState.ReadySuccess Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
             state = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Table"), AccessInterop.AcObjectType.acTable)
-            If state.ReadyState <> ReadyState.EnuReadyState.ReadySuccess Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
             state = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Report"), AccessInterop.AcObjectType.acReport)
-            If state.ReadyState <> ReadyState.EnuReadyState.ReadySuccess Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
             state = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("Var_Report"), AccessInterop.AcObjectType.acReport)
-            If state.ReadyState <> ReadyState.EnuReadyState.ReadySuccess Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
             state = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("Var_Report"), AccessInterop.AcObjectType.acReport)
-            If state.ReadyState <> ReadyState.EnuReadyState.ReadySuccess Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
             state = My.Component.PreTest.IsInEditMode(False)
-            If state.ReadyState <> ReadyState.EnuReadyState.ReadySuccess Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
             state = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Table"), AccessInterop.AcObjectType.acTable)
-            If state.ReadyState <> ReadyState.EnuReadyState.ReadySuccess Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
             state = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Report"), AccessInterop.AcObjectType.acReport)
-            If state.ReadyState <> ReadyState.EnuReadyState.ReadySuccess Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
             state = My.Component.PreTest.SourceReportOK(My.Component.Resources.AuResources.GetStringValue("Var_Report"), My.Component.Resources.AuResources.GetStringValue("Var_Table"))
-            If state.ReadyState <> ReadyState.EnuReadyState.ReadySuccess Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
@@ -304,25 +304,25 @@ Friend Class AU1x8417
             ' exists first, so a learner who removed the grouping gets a state back instead of an
             ' exception.
             state = My.Component.PreTest.isSectionReportExist(My.Component.Resources.AuResources.GetStringValue("Var_Report"), AccessInterop.AcSection.acGroupLevel1Header)
-            If state.ReadyState <> ReadyState.EnuReadyState.ReadySuccess Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
             ' Confirms the named control is in the group level 1 header and is an acLine. Without
             ' this check, the CType to Line in Test could fail on another kind of control.
             state = My.Component.PreTest.isControlExist(My.Component.Resources.AuResources.GetStringValue("Var_Report"), AccessInterop.AcSection.acGroupLevel1Header, My.Component.Resources.AuResources.GetStringValue("Var_ControlName"), AccessInterop.AcControlType.acLine)
-            If state.ReadyState <> ReadyState.EnuReadyState.ReadySuccess Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
             ' Compares the current field names with the list captured in InitComplete.
             state = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("Var_Table"), initFieldTable) 'Pour vérifier la structure des champs de la table
-            If state.ReadyState <> ReadyState.EnuReadyState.ReadySuccess Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
             state = My.Component.PreTest.FinalTasks
-            If state.ReadyState <> ReadyState.EnuReadyState.ReadySuccess Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
@@ -373,7 +373,7 @@ Friend Class AU1x8417
             If Line.BorderWidth <> 2 Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New ReadyState(ReadyState.EnuReadyState.ReadySuccess)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
             ' A BorderColor of 0 is RGB black. Any other value passes, including white. A wrong
             ' answer still returns ReadySuccess, because the step itself ran; only the message and
@@ -381,7 +381,7 @@ Friend Class AU1x8417
             If Line.BorderColor = 0 Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New ReadyState(ReadyState.EnuReadyState.ReadySuccess)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
             result.Score = 100
             result.Message = My.Component.Resources.AuResources.HtmlWellDone
@@ -400,7 +400,7 @@ Friend Class AU1x8417
             Line = Nothing
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New ReadyState(ReadyState.EnuReadyState.ReadySuccess)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
     End Function
 
 #End Region '-------------------------------------------------------
@@ -421,14 +421,14 @@ Friend Class AU1x8417
         Try
             Dim state As ReadyState
             state = My.Component.TestComplete.CommonTasks()
-            If state.ReadyState <> ReadyState.EnuReadyState.ReadySuccess Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' On AbortSuccess, the files in the working folder are still closed before
                 ' leaving. If closing fails, its state is returned in place of the abort state.
                 ' Other non-success states return without closing anything.
-                If state.ReadyState = ReadyState.EnuReadyState.AbortSuccess Then
+                If state.ReadyState = ReadyState.EnuReadyState.Ko Then
                     Dim closeState As ReadyState
                     closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-                    If closeState.ReadyState <> ReadyState.EnuReadyState.ReadySuccess Then
+                    If closeState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return closeState
                     End If
@@ -440,7 +440,7 @@ Friend Class AU1x8417
             My.Component.TestComplete.RestoreParamDatabase(userParameters)
             My.Component.TestComplete.CloseWorkingFile(Paths.Item("File_DestinationName_1"), Paths)
             state = My.Component.TestComplete.CloseOtherFiles
-            If state.ReadyState <> ReadyState.EnuReadyState.ReadySuccess Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return state
             End If
@@ -448,7 +448,7 @@ Friend Class AU1x8417
             ' working folder is swept.
             My.Component.TestComplete.RestoreParamUser(userParameters)
             state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-            If state.ReadyState <> ReadyState.EnuReadyState.ReadySuccess Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return state
             End If

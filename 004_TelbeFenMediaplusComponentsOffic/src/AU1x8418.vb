@@ -10,7 +10,7 @@ Friend Class AU1x8418
     Inherits AssignedUnitModel
 
     Private userParams As New UserParameters
-    Private commonTools As New Common
+    Private commonTools As New Tools.Common
     Private dialogTool As New DialogBox
 
     ''' <summary>
@@ -71,13 +71,13 @@ Friend Class AU1x8418
             Dim state As AssignedUnit.ReadyState
             'Etapes communes
             state = My.Component.PreInit.initAU(Me.Resources)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return state
             End If
 
             'Verification que l'application est bien active
             state = My.Component.PreInit.IsValidApplication()
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return state
             End If
@@ -145,8 +145,8 @@ Friend Class AU1x8418
         Try
             'Etapes communes  
             Dim state As AssignedUnit.ReadyState
-            state = My.Component.Init.CommonTasks(My.Resources.AuResources)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            state = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "Init")
                 Return state
             End If
@@ -161,7 +161,7 @@ Friend Class AU1x8418
             folderNames.DestinationFolder = Paths.WorkingFolder
             ' The copy's destination name is read from the resource key File_DestinationName_1.
             ' The database opened below is looked up in Paths under that same key.
-            fileNames = New FileInfos(My.Resources.AuResources.GetStringValue("File_SourceName_1"), My.Resources.AuResources.GetStringValue("File_DestinationName_1"))
+            fileNames = New FileInfos(My.Component.Resources.AuResources.GetStringValue("File_SourceName_1"), My.Component.Resources.AuResources.GetStringValue("File_DestinationName_1"))
             folderNames.FileInfosList.Add(fileNames)
             FileSystem.FileCopy(folderNames, False)
 
@@ -218,7 +218,7 @@ Friend Class AU1x8418
             'Etapes communes
             Dim state As AssignedUnit.ReadyState
             state = My.Component.InitComplete.CommonTasks()
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "InitComplete")
                 Return state
             End If
@@ -226,18 +226,18 @@ Friend Class AU1x8418
             'Etapes specifiques à l'application  
 
             'Ouverture du rapport
-            My.Component.ApplicationManager.Application.DoCmd.SelectObject(Microsoft.Office.Interop.Access.AcObjectType.acReport, My.Resources.AuResources.GetStringValue("Var_Report"), True)
+            My.Component.ApplicationManager.Application.DoCmd.SelectObject(Microsoft.Office.Interop.Access.AcObjectType.acReport, My.Component.Resources.AuResources.GetStringValue("Var_Report"), True)
             ' The report is opened in design view because the learner has to edit the text box's
             ' conditional formatting there.
-            My.Component.ApplicationManager.Application.DoCmd.OpenReport(My.Resources.AuResources.GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcView.acViewDesign)
+            My.Component.ApplicationManager.Application.DoCmd.OpenReport(My.Component.Resources.AuResources.GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcView.acViewDesign)
 
             'récuperation des paramètres de la table 
-            initFieldTable = commonTools.getFields(My.Resources.AuResources.GetStringValue("Var_Table"), Common.paramField.name, True)
+            initFieldTable = commonTools.getFields(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Tools.Common.paramField.name, True)
 
 
             'Etapes finales   
             state = My.Component.InitComplete.FinalTasks()
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "InitComplete")
                 Return state
             End If
@@ -282,7 +282,7 @@ Friend Class AU1x8418
             'Etapes communes
             Dim state As AssignedUnit.ReadyState
             state = My.Component.PreTest.CommonTasks()
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return state
             End If
@@ -292,7 +292,7 @@ Friend Class AU1x8418
 
             'Verification db ouverte
             state = My.Component.PreTest.IsDatabaseOpened(Me.Paths.Item("File_DestinationName_1"), Me.Paths)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return state
             End If
@@ -300,29 +300,29 @@ Friend Class AU1x8418
             'Etapes specifiques à l'application  
 
             'Test si la table existe
-            state = My.Component.PreTest.isObjectExist(My.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            state = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return state
             End If
 
             'Test si le rapport existe
-            state = My.Component.PreTest.isObjectExist(My.Resources.AuResources.GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcObjectType.acReport)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            state = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcObjectType.acReport)
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return state
             End If
 
             'le rapport est il ouvert ?
-            state = My.Component.PreTest.isObjectOpened(My.Resources.AuResources.GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcObjectType.acReport)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            state = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcObjectType.acReport)
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return state
             End If
 
             'le rapport est il actif ?
-            state = My.Component.PreTest.isObjectActivated(My.Resources.AuResources.GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcObjectType.acReport)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            state = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcObjectType.acReport)
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return state
             End If
@@ -330,53 +330,53 @@ Friend Class AU1x8418
 
             'Verification du mode edition
             state = My.Component.PreTest.IsInEditMode(False)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return state
             End If
 
             ' Valid modes 
-            state = My.Component.PreTest.IsValidMode(My.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            state = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return state
             End If
 
             ' Valid modes 
-            state = My.Component.PreTest.IsValidMode(My.Resources.AuResources.GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcObjectType.acReport)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            state = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcObjectType.acReport)
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return state
             End If
 
             'le rapport est il son modele (modele conforme) ?
-            state = My.Component.PreTest.SourceReportOK(My.Resources.AuResources.GetStringValue("Var_Report"), My.Resources.AuResources.GetStringValue("Var_Table"))
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            state = My.Component.PreTest.SourceReportOK(My.Component.Resources.AuResources.GetStringValue("Var_Report"), My.Component.Resources.AuResources.GetStringValue("Var_Table"))
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return state
             End If
 
             ' La section detail du rapport existe t'elle ?
-            state = My.Component.PreTest.isSectionReportExist(My.Resources.AuResources.GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcSection.acDetail)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            state = My.Component.PreTest.isSectionReportExist(My.Component.Resources.AuResources.GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcSection.acDetail)
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return state
             End If
 
             'le controle existe t'il ?
             state = My.Component.PreTest.isControlExist( _
-            My.Resources.AuResources.GetStringValue("Var_Report"), _
+            My.Component.Resources.AuResources.GetStringValue("Var_Report"), _
             Microsoft.Office.Interop.Access.AcSection.acDetail, _
-            My.Resources.AuResources.GetStringValue("Var_ControlName"), _
+            My.Component.Resources.AuResources.GetStringValue("Var_ControlName"), _
             Microsoft.Office.Interop.Access.AcControlType.acTextBox)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return state
             End If
 
             'Test si les champs de la table sont conformes 
-            state = My.Component.PreTest.FieldTableOK(My.Resources.AuResources.GetStringValue("Var_Table"), initFieldTable)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            state = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("Var_Table"), initFieldTable)
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return state
             End If
@@ -384,7 +384,7 @@ Friend Class AU1x8418
 
             'Etapes finales
             state = My.Component.PreTest.FinalTasks()
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return state
             End If
@@ -436,7 +436,7 @@ Friend Class AU1x8418
             'Etapes specifiques à l'application  
 
             'Ouverture du rapport
-            conditions = CType(My.Component.ApplicationManager.Application.Reports(My.Resources.AuResources.GetStringValue("Var_Report")).section(Microsoft.Office.Interop.Access.AcSection.acDetail).Controls(My.Resources.AuResources.GetStringValue("Var_ControlName")), Microsoft.Office.Interop.Access.TextBox).FormatConditions
+            conditions = CType(My.Component.ApplicationManager.Application.Reports(My.Component.Resources.AuResources.GetStringValue("Var_Report")).section(Microsoft.Office.Interop.Access.AcSection.acDetail).Controls(My.Component.Resources.AuResources.GetStringValue("Var_ControlName")), Microsoft.Office.Interop.Access.TextBox).FormatConditions
 
             'mise en forme conditionnelle
             'police bleue
@@ -446,29 +446,29 @@ Friend Class AU1x8418
                 ' AssignedUnit.Result(). The step is not scored, only answered with
                 ' Html_Response_SRF.
                 Case 0
-                    result.Message = My.Resources.AuResources.GetStringValue("Html_Response_SRF")
+                    result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
                     TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_SRF")
-                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                 ' Two or more conditions fail the step even if one of them is correct, because the
                 ' task asks for exactly one.
                 Case Is > 1
-                    result.Message = My.Resources.AuResources.GetStringValue("Html_Response_B")
+                    result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                     TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_B")
-                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                 Case Else
                     ' The condition is compared as text, so only the exact string "1000" passes;
                     ' an equivalent expression written another way does not. The colour must equal
                     ' this exact value, so any other shade fails.
                     If conditions.Item(0).Operator <> Microsoft.Office.Interop.Access.AcFormatConditionOperator.acGreaterThanOrEqual Or conditions.Item(0).Expression1 <> "1000" Or conditions.Item(0).ForeColor <> 13020235 Then
-                        result.Message = My.Resources.AuResources.GetStringValue("Html_Response_C")
+                        result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
                         TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_C")
-                        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                     End If
             End Select
 
             ' donne le resultat de la premiere mise en page
             result.Score = 100
-            result.Message = My.Resources.AuResources.HtmlWellDone
+            result.Message = My.Component.Resources.AuResources.HtmlWellDone
 
             'Trace error
         Catch ex As WindowsApplicationException
@@ -498,7 +498,7 @@ Friend Class AU1x8418
         TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Ok")
 
         'Avertit le modele que la phase test est terminé
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -516,12 +516,12 @@ Friend Class AU1x8418
             'Etapes communes
             Dim state As AssignedUnit.ReadyState
             state = My.Component.TestComplete.CommonTasks()
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only NotOK triggers an attempt to close the files left in the working folder.
                 ' Any other non-OK state is returned directly.
-                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.NotOK Then
+                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
-                    If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+                    If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                         Return state
                     End If
@@ -537,7 +537,7 @@ Friend Class AU1x8418
             My.Component.TestComplete.CloseWorkingFile(Me.Paths.Item("File_DestinationName_1"), Me.Paths)
 
             state = My.Component.TestComplete.CloseOtherFiles()
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return state
             End If
@@ -545,7 +545,7 @@ Friend Class AU1x8418
             My.Component.TestComplete.RestoreParamUser(userParams)
 
             state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return state
             End If

@@ -55,13 +55,13 @@ Friend Class AU1x8419 : Inherits AssignedUnitModel
             Dim rks As Base.AssignedUnit.ReadyState = My.Component.PreInit.initAU(Resources)
             ' A resource failure returns here before the trace is closed, unlike every other
             ' early return in this class.
-            If rks.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOk Then
+            If rks.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return rks
             End If
 
             ' Vérification et ouverture Microsoft
             rks = My.Component.PreInit.IsValidApplication()
-            If rks.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOk Then
+            If rks.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return rks
             End If
@@ -112,7 +112,7 @@ Friend Class AU1x8419 : Inherits AssignedUnitModel
         Try
 
             Dim rks As Base.AssignedUnit.ReadyState = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
-            If rks.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOk Then
+            If rks.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return rks
             End If
@@ -166,7 +166,7 @@ Friend Class AU1x8419 : Inherits AssignedUnitModel
 
             ' Execution des tâches communes à toutes les AUs
             Dim rks As Base.AssignedUnit.ReadyState = My.Component.InitComplete.CommonTasks()
-            If rks.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOk Then
+            If rks.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return rks
             End If
@@ -184,7 +184,7 @@ Friend Class AU1x8419 : Inherits AssignedUnitModel
 
             ' Execution des tâches communes à toutes les AUs
             rks = My.Component.InitComplete.FinalTasks()
-            If rks.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOk Then
+            If rks.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return rks
             End If
@@ -217,7 +217,7 @@ Friend Class AU1x8419 : Inherits AssignedUnitModel
         Try
 
             Dim rks As Base.AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks()
-            If rks.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOk Then
+            If rks.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rks
             End If
@@ -227,54 +227,54 @@ Friend Class AU1x8419 : Inherits AssignedUnitModel
 
             ' Verification ouverture base
             rks = My.Component.PreTest.IsDatabaseOpened(Paths("File_DestinationName_1"), Paths)
-            If rks.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOk Then
+            If rks.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rks
             End If
 
             rks = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If rks.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOk Then
+            If rks.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rks
             End If
 
             ' Vérifie l'existence du report
             rks = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcObjectType.acReport)
-            If rks.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOk Then
+            If rks.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rks
             End If
 
             ' Vérifie l'ouverture du Report
             rks = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcObjectType.acReport)
-            If rks.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOk Then
+            If rks.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rks
             End If
 
             rks = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcObjectType.acReport)
-            If rks.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOk Then
+            If rks.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rks
             End If
 
             ' est on en mode edition
             rks = My.Component.PreTest.IsInEditMode(False)
-            If rks.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOk Then
+            If rks.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rks
             End If
 
             ' Est on dans la bonne Vue (Création)
             rks = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If rks.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOk Then
+            If rks.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rks
             End If
 
             ' Est on dans la bonne Vue (Création)
             rks = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcObjectType.acReport)
-            If rks.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOk Then
+            If rks.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rks
             End If
@@ -282,26 +282,26 @@ Friend Class AU1x8419 : Inherits AssignedUnitModel
             ' This check ties the report's source to the expected table before any section or
             ' control inside the report is inspected.
             rks = My.Component.PreTest.SourceReportOK(My.Component.Resources.AuResources.GetStringValue("Var_Report"), My.Component.Resources.AuResources.GetStringValue("Var_Table"))
-            If rks.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOk Then
+            If rks.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rks
             End If
 
             '  ligne ajoutee pour les AU deja cree et modifiee
             rks = My.Component.PreTest.isSectionReportExist(My.Component.Resources.AuResources.GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcSection.acGroupLevel1Header)
-            If rks.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOk Then
+            If rks.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rks
             End If
 
             rks = My.Component.PreTest.isControlExist(My.Component.Resources.AuResources.GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcSection.acGroupLevel1Header, My.Component.Resources.AuResources.GetStringValue("Var_FieldName"), Microsoft.Office.Interop.Access.AcControlType.acTextBox)
-            If rks.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOk Then
+            If rks.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rks
             End If
 
             rks = My.Component.PreTest.isControlExist(My.Component.Resources.AuResources.GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcSection.acGroupLevel1Header, My.Component.Resources.AuResources.GetStringValue("Var_ControlName"), Microsoft.Office.Interop.Access.AcControlType.acLabel)
-            If rks.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOk Then
+            If rks.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rks
             End If
@@ -310,14 +310,14 @@ Friend Class AU1x8419 : Inherits AssignedUnitModel
             ' Comparing against the snapshot from InitComplete catches changes to the table's
             ' fields made during the exercise.
             rks = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("Var_Table"), initFieldTable)
-            If rks.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOk Then
+            If rks.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rks
             End If
 
             ' Execution des tâches communes à toutes les AUs
             rks = My.Component.PreTest.FinalTasks()
-            If rks.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOk Then
+            If rks.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rks
             End If
@@ -380,7 +380,7 @@ Friend Class AU1x8419 : Inherits AssignedUnitModel
                 ' A wrong answer still returns ReadyStateOk, because it is a graded outcome
                 ' and not a failure. Only the message is set, and Score stays as the new
                 ' Result left it.
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOk)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             result.Score = 100
             result.Message = My.Component.Resources.AuResources.HtmlWellDone
@@ -405,7 +405,7 @@ Friend Class AU1x8419 : Inherits AssignedUnitModel
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
         ' Reached only when both the font size and the alignment match, after the score and
         ' the success message are set.
-        Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOk)
+        Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -422,16 +422,16 @@ Friend Class AU1x8419 : Inherits AssignedUnitModel
 
             ' Restauration, fermeture fichier 
             Dim rks As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks()
-            If rks.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOk Then
+            If rks.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' A cancelled relaunch only closes files open in the working folder. It skips
                 ' restoring registry values and the user's parameters, so those steps run only
                 ' on the normal path below. Any other non-Ok state returns at once without
                 ' closing anything.
-                If rks.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateCancelled Then
+                If rks.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     ' Met fin au déroulement de la relance de la AU.
                     ' (Ne ferme pas les fichiers et ne restaure pas les variables de registre)
                     Dim rksCancel As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-                    If rksCancel.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOk Then
+                    If rksCancel.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return rksCancel
                     End If
@@ -446,7 +446,7 @@ Friend Class AU1x8419 : Inherits AssignedUnitModel
             My.Component.TestComplete.CloseWorkingFile(Paths("File_DestinationName_1"), Paths)
 
             rks = My.Component.TestComplete.CloseOtherFiles()
-            If rks.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOk Then
+            If rks.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return rks
             End If
@@ -457,7 +457,7 @@ Friend Class AU1x8419 : Inherits AssignedUnitModel
 
             ' Fermeture des fichiers cree dans le working pendant le deroulement de la AU
             rks = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-            If rks.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOk Then
+            If rks.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return rks
             End If

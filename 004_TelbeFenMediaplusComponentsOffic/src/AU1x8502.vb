@@ -469,10 +469,10 @@ Friend Class AU1x8502
     ''' <summary>
     ''' Traitement de l'évaluation
     ''' </summary>
-    Public Overrides Function Test(ByRef result As JALRALOR.Editions.Mediaplus.Client.Plugin.Interfaces.AssignedUnit.Result) As ReadyState
+    Public Overrides Function Test(ByRef result As Client.Plugin.Interfaces.AssignedUnit.Result) As ReadyState
         ' The caller's Result is always replaced, so nothing from an earlier attempt carries
         ' into this score.
-        result = New JALRALOR.Editions.Mediaplus.Client.Plugin.Interfaces.AssignedUnit.Result()
+        result = New Client.Plugin.Interfaces.AssignedUnit.Result()
 
         ' Entrée de la fonction dams la trace
         TraceHelp.DebutTrace(Me.GetType.ToString(), NameOf(Test))
@@ -562,7 +562,7 @@ Friend Class AU1x8502
             Select Case retour.ReadyState
                 Case ReadyState.EnuReadyState.Ok
 
-                Case ReadyState.EnuReadyState.PbMineur
+                Case ReadyState.EnuReadyState.Ko
                     ' On a minor problem, only the files in the working folder are closed.
                     ' Database and user parameters are not restored on this path.
                     retour = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)

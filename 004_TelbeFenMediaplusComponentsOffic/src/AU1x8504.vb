@@ -84,14 +84,14 @@ Friend Class AU1x8504
             Dim myReadyState As Plugin.Base.AssignedUnit.ReadyState = My.Component.PreInit.initAU(Me.Resources)
             ' Any state other than Ready stops the phase and is returned unchanged. Every phase in
             ' this class follows the same rule.
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return (myReadyState)
             End If
             ' The application is checked only after resources load. Next the working folder is
             ' emptied before Init copies the sample into it, and user parameters are saved for
             ' TestComplete to restore.
             myReadyState = My.Component.PreInit.IsValidApplication()
-            If (myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return (myReadyState)
             End If
@@ -144,7 +144,7 @@ Friend Class AU1x8504
         Try
             'Commons Tasks
             Dim myReadyState As Plugin.Base.AssignedUnit.ReadyState = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Fin Trace
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
                 Return (myReadyState)
@@ -197,7 +197,7 @@ Friend Class AU1x8504
         Tools.TraceHelp.DebutTrace(Me.GetType().ToString(), "InitComplete")
         Try
             Dim myReadyState As Plugin.Base.AssignedUnit.ReadyState = My.Component.InitComplete.CommonTasks()
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Fin Trace
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return (myReadyState)
@@ -221,7 +221,7 @@ Friend Class AU1x8504
 
             'Tasks
             myReadyState = My.Component.InitComplete.FinalTasks()
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Fin Trace
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return (myReadyState)
@@ -252,7 +252,7 @@ Friend Class AU1x8504
         Tools.TraceHelp.DebutTrace(Me.GetType().ToString(), "PreTest")
         Try
             Dim myReadyState As Plugin.Base.AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks()
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return (myReadyState)
             End If
@@ -262,7 +262,7 @@ Friend Class AU1x8504
             ' Access is brought to the front first. After that, the working copy must still be the
             ' open database.
             myReadyState = My.Component.PreTest.IsDatabaseOpened(Me.Paths("File_DestinationName_1"), Me.Paths)
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return (myReadyState)
             End If
@@ -270,44 +270,44 @@ Friend Class AU1x8504
 
             ' 28/04/2014 - AU1.4.8.1 - [Scoring mode] >>>
             myReadyState = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), AcObjectType.acTable)
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return (myReadyState)
             End If
 
             myReadyState = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("var_ReportClientsDep_Name"), AcObjectType.acReport)
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return (myReadyState)
             End If
 
             myReadyState = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("var_ReportClientsDep_Name"), AcObjectType.acReport)
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return (myReadyState)
             End If
 
             myReadyState = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("var_ReportClientsDep_Name"), AcObjectType.acReport)
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return (myReadyState)
             End If
             ' 28/04/2014 - AU1.4.8.1 - [Scoring mode] <<<
 
             myReadyState = My.Component.PreTest.IsInEditMode(False)
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return (myReadyState)
             End If
 
             myReadyState = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), AcObjectType.acTable)
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return (myReadyState)
             End If
 
             myReadyState = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("var_ReportClientsDep_Name"), AcObjectType.acReport)
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return (myReadyState)
             End If
@@ -315,19 +315,19 @@ Friend Class AU1x8504
             ' Passes the field list captured in InitComplete, so this check depends on that phase
             ' having run on this instance.
             myReadyState = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), initFieldTable)
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return (myReadyState)
             End If
 
             myReadyState = My.Component.PreTest.SourceReportOK(My.Component.Resources.AuResources.GetStringValue("var_ReportClientsDep_Name"), My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"))
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return (myReadyState)
             End If
 
             myReadyState = My.Component.PreTest.FinalTasks()
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return (myReadyState)
             End If
@@ -372,7 +372,7 @@ Friend Class AU1x8504
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_G")
                 'Fin Trace
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_G")
-                Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' More than two levels is refused before any field name or section is read.
@@ -380,7 +380,7 @@ Friend Class AU1x8504
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_F")
                 'Fin Trace
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_F")
-                Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' A single level can never pass: every branch below returns, whether or not the field
@@ -391,14 +391,14 @@ Friend Class AU1x8504
                     result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_G")
                     'Fin Trace
                     Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_G")
-                    Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                    Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
 
                 If (report.GroupLevel(0).GroupFooter = False And report.GroupLevel(0).GroupHeader = False) Then
                     result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
                     'Fin Trace
                     Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_SRF")
-                    Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                    Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
 
                 ' Reached only when at least one section is on, so this test always holds here.
@@ -406,7 +406,7 @@ Friend Class AU1x8504
                     result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                     'Fin Trace
                     Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
-                    Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                    Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
             End If
 
@@ -423,7 +423,7 @@ Friend Class AU1x8504
                     result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
                     'Fin Trace
                     Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_SRF")
-                    Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                    Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
 
                 ' City first is the reversed order and never passes: each branch below returns. It
@@ -434,14 +434,14 @@ Friend Class AU1x8504
                         result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                         'Fin Trace
                         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
-                        Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                        Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                     End If
 
                     If (secondGroupLevel.GroupFooter = False And secondGroupLevel.GroupHeader = False) Then
                         result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                         'Fin Trace
                         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
-                        Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                        Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                     End If
 
                     ' Footer only gives C and header only gives D, the same messages used for the
@@ -450,14 +450,14 @@ Friend Class AU1x8504
                         result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
                         'Fin Trace
                         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_C")
-                        Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                        Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                     End If
 
                     If (secondGroupLevel.GroupFooter = False And secondGroupLevel.GroupHeader = True) Then
                         result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_D")
                         'Fin Trace
                         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_D")
-                        Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                        Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                     End If
 
                     ' Reached only when the second level shows both header and footer.
@@ -465,13 +465,13 @@ Friend Class AU1x8504
                         result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_E")
                         'Fin Trace
                         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_E")
-                        Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                        Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                     End If
 
                     result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_H")
                     'Fin Trace
                     Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_H")
-                    Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                    Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
 
                 ' In this branch the department level must show both header and footer before the
@@ -481,21 +481,21 @@ Friend Class AU1x8504
                         result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                         'Fin Trace
                         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
-                        Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                        Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                     End If
 
                     If (firstGroupLevel.GroupFooter = True And firstGroupLevel.GroupHeader = False) Then
                         result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
                         'Fin Trace
                         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_C")
-                        Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                        Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                     End If
 
                     If (firstGroupLevel.GroupFooter = False And firstGroupLevel.GroupHeader = True) Then
                         result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_D")
                         'Fin Trace
                         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_D")
-                        Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                        Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                     End If
 
                     ' Reached only with the department level fully sectioned. A wrong second field
@@ -504,7 +504,7 @@ Friend Class AU1x8504
                         result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_G")
                         'Fin Trace
                         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_G")
-                        Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                        Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                     End If
 
                     ' Any section on the city level is refused. With none, the checks end and the
@@ -513,7 +513,7 @@ Friend Class AU1x8504
                         result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_E")
                         'Fin Trace
                         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_E")
-                        Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                        Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                     End If
                 Else
                     'Wrong grouping field
@@ -522,7 +522,7 @@ Friend Class AU1x8504
                     Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
                     ' A first level that is neither city nor department gets the wrong-field
                     ' message.
-                    Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                    Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
             End If
 
@@ -543,7 +543,7 @@ Friend Class AU1x8504
 
         'Fin Trace
         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
-        Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As Plugin.Base.AssignedUnit.ReadyState
@@ -555,11 +555,11 @@ Friend Class AU1x8504
             ' On a Failed state the files in the working folder are still closed. The cleanup's
             ' own state is returned only if it fails too; otherwise the original state is. Other
             ' non-Ready states return without cleanup.
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'If this method return a Failed state
-                If myReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Failed Then
+                If myReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim myReadyState2 As Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
-                    If myReadyState2.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                    If myReadyState2.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                         'Fin Trace
                         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
@@ -582,7 +582,7 @@ Friend Class AU1x8504
             myReadyState = My.Component.TestComplete.CloseOtherFiles()
             ' Database parameters are restored and the working file closed before this point. User
             ' parameters are restored only if closing the other files succeeds.
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Fin Trace
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return (myReadyState)
@@ -592,7 +592,7 @@ Friend Class AU1x8504
 
             ' Files in the working folder are closed before finalTasks receives that folder.
             myReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Fin Trace
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return (myReadyState)

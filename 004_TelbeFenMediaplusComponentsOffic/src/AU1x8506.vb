@@ -55,12 +55,12 @@ Class AU1x8506
         Try
             ' Initialisation des variables globales depuis la base de donnees
             Dim result As AssignedUnit.ReadyState = My.Component.PreInit.initAU(Resources)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return result
             End If
 
             result = My.Component.PreInit.IsValidApplication
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Terminer la trace		
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return result
@@ -112,7 +112,7 @@ Class AU1x8506
             'Traitement et/ou controle	
             'Avant initialisation (Toujours OK)
             Dim result As AssignedUnit.ReadyState = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Terminer la trace		
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
                 Return result
@@ -165,7 +165,7 @@ Class AU1x8506
         Try
             'After initialisation
             Dim result As AssignedUnit.ReadyState = My.Component.InitComplete.CommonTasks()
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Terminer la trace				
                 TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return result
@@ -186,7 +186,7 @@ Class AU1x8506
             My.Component.ApplicationManager.Application.DoCmd.OpenReport(My.Component.Resources.AuResources.GetStringValue("var_ReportArticles_Name"), AcView.acViewDesign)
 
             result = My.Component.InitComplete.FinalTasks()
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Terminer la trace					
                 TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return result
@@ -218,7 +218,7 @@ Class AU1x8506
         Try
             'Before test
             Dim result As AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks()
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Terminer la trace				
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return result
@@ -229,7 +229,7 @@ Class AU1x8506
 
             ' Test que la base est ouverte
             result = My.Component.PreTest.IsDatabaseOpened(Paths("File_DestinationName_1"), Paths)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Terminer la trace		
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return result
@@ -237,7 +237,7 @@ Class AU1x8506
 
 
             result = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("var_tableArticles_Name"), AcObjectType.acTable)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Terminer la trace				
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return result
@@ -245,7 +245,7 @@ Class AU1x8506
 
 
             result = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("var_ReportArticles_Name"), AcObjectType.acReport)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Terminer la trace				
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return result
@@ -253,7 +253,7 @@ Class AU1x8506
 
 
             result = My.Component.PreTest.IsInEditMode(False)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Terminer la trace				
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return result
@@ -261,7 +261,7 @@ Class AU1x8506
 
 
             result = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("var_tableArticles_Name"), AcObjectType.acTable)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Terminer la trace				
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return result
@@ -269,7 +269,7 @@ Class AU1x8506
 
 
             result = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("var_ReportArticles_Name"), AcObjectType.acReport)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Terminer la trace				
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return result
@@ -277,14 +277,14 @@ Class AU1x8506
 
             ' Compares against the field names captured in InitComplete.
             result = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("var_tableArticles_Name"), initFieldTable)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Terminer la trace				
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return result
             End If
 
             result = My.Component.PreTest.SourceReportOK(My.Component.Resources.AuResources.GetStringValue("var_ReportArticles_Name"), My.Component.Resources.AuResources.GetStringValue("var_tableArticles_Name"))
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Terminer la trace				
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return result
@@ -292,7 +292,7 @@ Class AU1x8506
 
 
             result = My.Component.PreTest.FinalTasks()
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Terminer la trace				
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return result
@@ -330,7 +330,7 @@ Class AU1x8506
             If CInt(My.Component.ApplicationManager.Application.SysCmd(AcSysCmdAction.acSysCmdGetObjectState, AcObjectType.acReport, My.Component.Resources.AuResources.GetStringValue("var_ReportArticles_Name"))) = 0 Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' This runs only once the report is known to be open, so a closed report returns
@@ -351,14 +351,14 @@ Class AU1x8506
             If filter <> My.Component.Resources.AuResources.GetStringValue("var_filter1_Name").ToLower And filter <> My.Component.Resources.AuResources.GetStringValue("var_filter1_Name").ToLower & "=true" And filter <> My.Component.Resources.AuResources.GetStringValue("var_filter1_Name").ToLower & "=-1" And filter <> My.Component.Resources.AuResources.GetStringValue("var_filter2_Name").ToLower And filter <> My.Component.Resources.AuResources.GetStringValue("var_filter2_Name").ToLower & "=true" And filter <> My.Component.Resources.AuResources.GetStringValue("var_filter2_Name").ToLower & "=-1" And filter <> My.Component.Resources.AuResources.GetStringValue("var_filter3_Name").ToLower And filter <> My.Component.Resources.AuResources.GetStringValue("var_filter3_Name").ToLower & "=true" And filter <> My.Component.Resources.AuResources.GetStringValue("var_filter3_Name").ToLower & "=-1" Or report1.FilterOnLoad = False Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_SRF")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'Sous filtre activé
             If report1.FilterOn = False Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             result.Score = 100
@@ -378,7 +378,7 @@ Class AU1x8506
             Throw errExc
         End Try
         TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     ''' <summary>
@@ -392,13 +392,13 @@ Class AU1x8506
             'Creation d'une variable Result du type AssignedUnit.ReadyState
             Dim result As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks()
             'Verification de la variable Result du type AssignedUnit.ReadyState
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
-                'Verification si la variable Result du type AssignedUnit.ReadyState est egale a AssignedUnit.ReadyState.EnuReadyState.Failed
-                If result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Failed Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                'Verification si la variable Result du type AssignedUnit.ReadyState est egale a AssignedUnit.ReadyState.EnuReadyState.Ko
+                If result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     ' Files in the working folder are closed only when CommonTasks reports Failed.
                     ' Other non-Ready states return without closing anything.
                     Dim closeResult As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-                    If closeResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                    If closeResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         'Terminer la trace
                         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return closeResult
@@ -418,7 +418,7 @@ Class AU1x8506
 
             'Traitement supplémentaire après fermeture des autres fichiers
             result = My.Component.TestComplete.CloseOtherFiles()
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Terminer la trace
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return result
@@ -429,7 +429,7 @@ Class AU1x8506
 
             'Fermeture des fichiers jalralor.
             result = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Terminer la trace
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return result

@@ -65,12 +65,12 @@ Friend Class AU1x8507
 
             ' Initialisation des ressources
             Dim readyState As ReadyState = My.Component.PreInit.initAU(Resources)
-            If readyState.ReadyState <> ReadyState.EnuReadyState.WellInitialized Then
+            If readyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return readyState
             End If
             'Vérifie la cohérence du système
             readyState = My.Component.PreInit.IsValidApplication()
-            If readyState.ReadyState <> ReadyState.EnuReadyState.WellInitialized Then
+            If readyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return readyState
             End If
@@ -86,7 +86,7 @@ Friend Class AU1x8507
 
             'Vérifie l'existance d'une imprimante
             readyState = My.Component.ApplicationManager.IsPrinterExist(resources) 'dans preinit
-            If readyState.ReadyState <> ReadyState.EnuReadyState.WellInitialized Then
+            If readyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return readyState
             End If
@@ -138,7 +138,7 @@ Friend Class AU1x8507
         Try
             ' Appel des tâches communes à l'initialisation de l'AU
             Dim readyState As ReadyState = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
-            If readyState.ReadyState <> ReadyState.EnuReadyState.WellInitialized Then
+            If readyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
                 Return readyState
             End If
@@ -196,7 +196,7 @@ Friend Class AU1x8507
         Try
             ' Appel des tâches communes à l'initialisation de l'AU
             Dim readyState As ReadyState = My.Component.InitComplete.CommonTasks()
-            If readyState.ReadyState <> ReadyState.EnuReadyState.WellInitialized Then
+            If readyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return readyState
             End If
@@ -233,7 +233,7 @@ Friend Class AU1x8507
 
             'Cette fonction contient les taches à effectuer pour toutes les AUs
             readyState = My.Component.InitComplete.FinalTasks()
-            If readyState.ReadyState <> ReadyState.EnuReadyState.WellInitialized Then
+            If readyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return readyState
             End If
@@ -267,7 +267,7 @@ Friend Class AU1x8507
         TraceHelp.DebutTrace(Me.GetType().ToString(), "PreTest")
         Try
             Dim readyState As ReadyState = My.Component.PreTest.CommonTasks()
-            If readyState.ReadyState <> ReadyState.EnuReadyState.WellInitialized _
+            If readyState.ReadyState <> ReadyState.EnuReadyState.Ok _
             Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return readyState
@@ -277,43 +277,43 @@ Friend Class AU1x8507
             'Vérifie l'existance d'une imprimante
             readyState = My.Component.ApplicationManager.IsPrinterExist(Resources)
 
-            If readyState.ReadyState <> ReadyState.EnuReadyState.WellInitialized Then
+            If readyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return readyState
             End If
             ' Vérifie que la base de données est ouverte
             readyState = My.Component.PreTest.IsDatabaseOpened(Paths.Item("File_DestinationName_1"), Me.Paths)
-            If readyState.ReadyState <> ReadyState.EnuReadyState.WellInitialized Then
+            If readyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return readyState
             End If
             ' Vérifie que la table existe
             readyState = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), AcObjectType.acTable)
-            If readyState.ReadyState <> ReadyState.EnuReadyState.WellInitialized Then
+            If readyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return readyState
             End If
             ' Vérifie que le report existe
             readyState = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("var_ReportClientsDep_Name"), AcObjectType.acReport)
-            If readyState.ReadyState <> ReadyState.EnuReadyState.WellInitialized Then
+            If readyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return readyState
             End If
             ' Vérifie que le report est ouvert
             readyState = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("var_ReportClientsDep_Name"), AcObjectType.acReport)
-            If readyState.ReadyState <> ReadyState.EnuReadyState.WellInitialized Then
+            If readyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return readyState
             End If
             ' Vérifie que le report est activé
             readyState = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("var_ReportClientsDep_Name"), AcObjectType.acReport)
-            If readyState.ReadyState <> ReadyState.EnuReadyState.WellInitialized Then
+            If readyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return readyState
             End If
             ' Vérifie que l'on n´est pas en mode saisie 
             readyState = My.Component.PreTest.IsInEditMode(False)
-            If readyState.ReadyState <> ReadyState.EnuReadyState.WellInitialized Then
+            If readyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return readyState
             End If
@@ -321,32 +321,32 @@ Friend Class AU1x8507
             readyState = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), AcObjectType.acTable)
             ' Both the table and the report must be in a valid mode; the table check runs
             ' first.
-            If readyState.ReadyState <> ReadyState.EnuReadyState.WellInitialized Then
+            If readyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return readyState
             End If
             ' Vérifie que nous sommes en mode Propriétés (design) pour le report
             readyState = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("var_ReportClientsDep_Name"), AcObjectType.acReport)
-            If readyState.ReadyState <> ReadyState.EnuReadyState.WellInitialized Then
+            If readyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return readyState
             End If
             ' Vérifie que la table possède les champs nécessaires 
             readyState = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), initFieldTable)
-            If readyState.ReadyState <> ReadyState.EnuReadyState.WellInitialized Then
+            If readyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return readyState
             End If
             ' Vérifie que le report s´appuie bien sur la table initiale
             readyState = My.Component.PreTest.SourceReportOK(My.Component.Resources.AuResources.GetStringValue("var_ReportClientsDep_Name"),
                                                               My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"))
-            If readyState.ReadyState <> ReadyState.EnuReadyState.WellInitialized Then
+            If readyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return readyState
             End If
             'Cette fonction contient les taches secondaires à effectuer , ces taches doivent être déclarées dans l'objet finalTask puis appelées dans la fonction prevue à cet effet
             readyState = My.Component.PreTest.FinalTasks()
-            If readyState.ReadyState <> ReadyState.EnuReadyState.WellInitialized Then
+            If readyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return readyState
             End If
@@ -412,11 +412,11 @@ Friend Class AU1x8507
             If Not CType(activeReport.PrtMip, Byte())(0) = Var_TopMargin1 Or Not CType(activeReport.PrtMip, Byte())(1) = Var_TopMargin2 Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_SRF")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.WellInitialized)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             ElseIf Not CType(activeReport.PrtMip, Byte())(8) = Var_BottomMargin1 Or Not CType(activeReport.PrtMip, Byte())(9) = Var_BottomMargin2 Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.WellInitialized)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
 
@@ -441,7 +441,7 @@ Friend Class AU1x8507
         End Try
 
         TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.WellInitialized)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -455,13 +455,13 @@ Friend Class AU1x8507
 
             ' Tâches effectuant le nettoyage final
             Dim readyState As ReadyState = My.Component.TestComplete.CommonTasks()
-            If readyState.ReadyState <> ReadyState.EnuReadyState.WellInitialized Then
-                If readyState.ReadyState = ReadyState.EnuReadyState.Locked Then
+            If readyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                If readyState.ReadyState = ReadyState.EnuReadyState.Ko Then
                     ' When the common tasks report Locked, an attempt is made to close files
                     ' in the working folder. If that succeeds, the original Locked state is
                     ' still returned.
                     Dim closeState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-                    If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.WellInitialized Then
+                    If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return closeState
 
@@ -479,7 +479,7 @@ Friend Class AU1x8507
 
             'Close other Files
             readyState = My.Component.TestComplete.CloseOtherFiles()
-            If readyState.ReadyState <> ReadyState.EnuReadyState.WellInitialized Then
+            If readyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return readyState
             End If
@@ -530,7 +530,7 @@ Friend Class AU1x8507
             ' Working-folder files are closed after the registry restore, so a failure here
             ' still leaves the margin values restored.
             readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-            If readyState.ReadyState <> ReadyState.EnuReadyState.WellInitialized Then
+            If readyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return readyState

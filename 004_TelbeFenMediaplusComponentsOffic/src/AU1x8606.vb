@@ -47,12 +47,12 @@ Friend Class AU1x8606
         tools.traceHelp.debutTrace(MyBase.GetType.ToString, "PreInit")
         Try
             Dim myreadystate = My.Component.PreInit.InitAu(resources)
-            If (myreadystate.readyState <> ReadyState.enuReadyState.Success) Then
+            If (myreadystate.readyState <> ReadyState.enuReadyState.Ok) Then
                 Return myreadystate
             End If
             'specific to the database (access version)
             myreadystate = My.Component.PreInit.IsValidApplication()
-            If (myreadystate.readyState <> ReadyState.enuReadyState.Success) Then
+            If (myreadystate.readyState <> ReadyState.enuReadyState.Ok) Then
                 tools.traceHelp.finTrace(MyBase.GetType.ToString, "PreInit")
                 Return myreadystate
             End If
@@ -91,7 +91,7 @@ Friend Class AU1x8606
         tools.traceHelp.debutTrace(MyBase.GetType.ToString, "Init")
         Try
             Dim myreadystate = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
-            If (myreadystate.readyState <> ReadyState.enuReadyState.Success) Then
+            If (myreadystate.readyState <> ReadyState.enuReadyState.Ok) Then
                 tools.traceHelp.finTrace(MyBase.GetType.ToString, "Init")
                 Return myreadystate
             End If
@@ -136,7 +136,7 @@ Friend Class AU1x8606
         tools.traceHelp.debutTrace(MyBase.GetType.ToString, "InitComplete")
         Try
             Dim myreadystate = My.Component.InitComplete.CommonTasks()
-            If (myreadystate.readyState <> ReadyState.enuReadyState.Success) Then
+            If (myreadystate.readyState <> ReadyState.enuReadyState.Ok) Then
                 tools.traceHelp.finTrace(MyBase.GetType.ToString, "InitComplete")
                 Return myreadystate
             End If
@@ -152,7 +152,7 @@ Friend Class AU1x8606
             My.Component.ApplicationManager.Application.DoCmd.OpenQuery(My.Component.Resources.AuResources.GetStringValue("var_queryClients_Name"),
                                                                         Microsoft.Office.Interop.Access.AcView.acViewDesign, Microsoft.Office.Interop.Access.AcOpenDataMode.acEdit)
             myreadystate = My.Component.InitComplete.FinalTasks()
-            If (myreadystate.readyState <> ReadyState.enuReadyState.Success) Then
+            If (myreadystate.readyState <> ReadyState.enuReadyState.Ok) Then
                 tools.traceHelp.finTrace(MyBase.GetType.ToString, "InitComplete")
                 Return myreadystate
             End If
@@ -181,7 +181,7 @@ Friend Class AU1x8606
         tools.traceHelp.debutTrace(MyBase.GetType.ToString, "PreTest")
         Try
             Dim myreadystate = My.Component.PreTest.CommonTasks()
-            If (myreadystate.readyState <> ReadyState.enuReadyState.Success) Then
+            If (myreadystate.readyState <> ReadyState.enuReadyState.Ok) Then
                 tools.traceHelp.finTrace(MyBase.GetType.ToString, "PreTest")
                 Return myreadystate
             End If
@@ -191,7 +191,7 @@ Friend Class AU1x8606
             ' The object checks below use the current database, so the copied working file
             ' must be the open one first.
             myreadystate = My.Component.PreTest.IsDatabaseOpened(paths.Item("File_DestinationName_1"), paths)
-            If (myreadystate.readyState <> ReadyState.enuReadyState.Success) Then
+            If (myreadystate.readyState <> ReadyState.enuReadyState.Ok) Then
                 tools.traceHelp.finTrace(MyBase.GetType.ToString, "PreTest")
                 Return myreadystate
             End If
@@ -200,45 +200,45 @@ Friend Class AU1x8606
             ' Existence is checked before the opened, active and mode checks that assume the
             ' object is there.
             myreadystate = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If (myreadystate.readyState <> ReadyState.enuReadyState.Success) Then
+            If (myreadystate.readyState <> ReadyState.enuReadyState.Ok) Then
                 tools.traceHelp.finTrace(MyBase.GetType.ToString, "PreTest")
                 Return myreadystate
             End If
 
             myreadystate = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("var_queryClients_Name"), Microsoft.Office.Interop.Access.AcObjectType.acQuery)
-            If (myreadystate.readyState <> ReadyState.enuReadyState.Success) Then
+            If (myreadystate.readyState <> ReadyState.enuReadyState.Ok) Then
                 tools.traceHelp.finTrace(MyBase.GetType.ToString, "PreTest")
                 Return myreadystate
             End If
 
             myreadystate = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("var_queryClients_Name"), Microsoft.Office.Interop.Access.AcObjectType.acQuery)
-            If (myreadystate.readyState <> ReadyState.enuReadyState.Success) Then
+            If (myreadystate.readyState <> ReadyState.enuReadyState.Ok) Then
                 tools.traceHelp.finTrace(MyBase.GetType.ToString, "PreTest")
                 Return myreadystate
             End If
 
             myreadystate = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("var_queryClients_Name"), Microsoft.Office.Interop.Access.AcObjectType.acQuery)
-            If (myreadystate.readyState <> ReadyState.enuReadyState.Success) Then
+            If (myreadystate.readyState <> ReadyState.enuReadyState.Ok) Then
                 tools.traceHelp.finTrace(MyBase.GetType.ToString, "PreTest")
                 Return myreadystate
             End If
 
 
             myreadystate = My.Component.PreTest.IsInEditMode(False)
-            If (myreadystate.readyState <> ReadyState.enuReadyState.Success) Then
+            If (myreadystate.readyState <> ReadyState.enuReadyState.Ok) Then
                 tools.traceHelp.finTrace(MyBase.GetType.ToString, "PreTest")
                 Return myreadystate
             End If
 
 
             myreadystate = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If (myreadystate.readyState <> ReadyState.enuReadyState.Success) Then
+            If (myreadystate.readyState <> ReadyState.enuReadyState.Ok) Then
                 tools.traceHelp.finTrace(MyBase.GetType.ToString, "PreTest")
                 Return myreadystate
             End If
 
             myreadystate = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("var_queryClients_Name"), Microsoft.Office.Interop.Access.AcObjectType.acQuery)
-            If (myreadystate.readyState <> ReadyState.enuReadyState.Success) Then
+            If (myreadystate.readyState <> ReadyState.enuReadyState.Ok) Then
                 tools.traceHelp.finTrace(MyBase.GetType.ToString, "PreTest")
                 Return myreadystate
             End If
@@ -246,13 +246,13 @@ Friend Class AU1x8606
             ' The query must be a DAO select query. The condition parsing in Test expects a
             ' WHERE clause.
             myreadystate = My.Component.PreTest.TypeQueryOK(My.Component.Resources.AuResources.GetStringValue("var_queryClients_Name"), Microsoft.Office.Interop.Access.Dao.QueryDefTypeEnum.dbQSelect)
-            If (myreadystate.readyState <> ReadyState.enuReadyState.Success) Then
+            If (myreadystate.readyState <> ReadyState.enuReadyState.Ok) Then
                 tools.traceHelp.finTrace(MyBase.GetType.ToString, "PreTest")
                 Return myreadystate
             End If
 
             myreadystate = My.Component.PreTest.SourceQueryOK(My.Component.Resources.AuResources.GetStringValue("var_queryClients_Name"), My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"))
-            If (myreadystate.readyState <> ReadyState.enuReadyState.Success) Then
+            If (myreadystate.readyState <> ReadyState.enuReadyState.Ok) Then
                 tools.traceHelp.finTrace(MyBase.GetType.ToString, "PreTest")
                 Return myreadystate
             End If
@@ -260,12 +260,12 @@ Friend Class AU1x8606
             ' Test builds its expected strings from the date and town field names, so both
             ' fields must be present in the query.
             myreadystate = My.Component.PreTest.hasQueryField(My.Component.Resources.AuResources.GetStringValue("var_queryClients_Name"), My.Component.Resources.AuResources.GetStringValue("var_fieldDate_Name"))
-            If (myreadystate.readyState <> ReadyState.enuReadyState.Success) Then
+            If (myreadystate.readyState <> ReadyState.enuReadyState.Ok) Then
                 tools.traceHelp.finTrace(MyBase.GetType.ToString, "PreTest")
                 Return myreadystate
             End If
             myreadystate = My.Component.PreTest.hasQueryField(My.Component.Resources.AuResources.GetStringValue("var_queryClients_Name"), My.Component.Resources.AuResources.GetStringValue("var_fieldTown_Name"))
-            If (myreadystate.readyState <> ReadyState.enuReadyState.Success) Then
+            If (myreadystate.readyState <> ReadyState.enuReadyState.Ok) Then
                 tools.traceHelp.finTrace(MyBase.GetType.ToString, "PreTest")
                 Return myreadystate
             End If
@@ -274,13 +274,13 @@ Friend Class AU1x8606
             ' Detects changes to the client table's fields against the list captured in
             ' InitComplete.
             myreadystate = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), initFieldTable)
-            If (myreadystate.readyState <> ReadyState.enuReadyState.Success) Then
+            If (myreadystate.readyState <> ReadyState.enuReadyState.Ok) Then
                 tools.traceHelp.finTrace(MyBase.GetType.ToString, "PreTest")
                 Return myreadystate
             End If
 
             myreadystate = My.Component.PreTest.FinalTasks()
-            If (myreadystate.readyState <> ReadyState.enuReadyState.Success) Then
+            If (myreadystate.readyState <> ReadyState.enuReadyState.Ok) Then
                 tools.traceHelp.finTrace(MyBase.GetType.ToString, "PreTest")
                 Return myreadystate
             End If
@@ -354,7 +354,7 @@ Friend Class AU1x8606
                 ' gets this feedback.
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
                 tools.traceHelp.finTrace(MyBase.GetType.ToString, "Test", "Html_Response_A")
-                Return New ReadyState(ReadyState.enuReadyState.Success)
+                Return New ReadyState(ReadyState.enuReadyState.Ok)
             End If
             'check whether sqlcondition contains only parameters : code,addresse,name,cp,...
             Dim Criterias As List(Of String()) = myquery.getCriteriasInCondition(sqlcondition)
@@ -375,7 +375,7 @@ Friend Class AU1x8606
                 Criteria(1).ToLower.Contains(My.Component.Resources.AuResources.GetStringValue("var_fieldObservations_Name").ToLower)) Then
                     result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                     tools.traceHelp.finTrace(MyBase.GetType.ToString, "Test", "Html_Response_B")
-                    Return New ReadyState(ReadyState.enuReadyState.Success)
+                    Return New ReadyState(ReadyState.enuReadyState.Ok)
                 End If
             Next
             '------------------------------------------------------------------------------------------------------------------------
@@ -392,7 +392,7 @@ Friend Class AU1x8606
             If Counter > 1 Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
                 tools.traceHelp.finTrace(MyBase.GetType.ToString, "Test", "Html_Response_A")
-                Return New ReadyState(ReadyState.enuReadyState.Success)
+                Return New ReadyState(ReadyState.enuReadyState.Ok)
             End If
             '------------------------------------------------------------------------------------------------------------------------
             'E We surely find an operator or a condition
@@ -403,7 +403,7 @@ Friend Class AU1x8606
                 If Criteria(0).ToLower = "or" Then
                     result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
                     tools.traceHelp.finTrace(MyBase.GetType.ToString, "Test", "Html_Response_SRF")
-                    Return New ReadyState(ReadyState.enuReadyState.Success)
+                    Return New ReadyState(ReadyState.enuReadyState.Ok)
                 End If
             Next
             'If count > 3 then there is an "or"
@@ -413,14 +413,14 @@ Friend Class AU1x8606
                 ' grade to reach the exact-match stage.
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
                 tools.traceHelp.finTrace(MyBase.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New ReadyState(ReadyState.enuReadyState.Success)
+                Return New ReadyState(ReadyState.enuReadyState.Ok)
             End If
             ' Only the connectors of the second and third criteria are checked. The first
             ' criterion's connector is not examined.
             If Criterias(1)(0).ToLower <> "and" Or Criterias(2)(0).ToLower <> "and" Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
                 tools.traceHelp.finTrace(MyBase.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New ReadyState(ReadyState.enuReadyState.Success)
+                Return New ReadyState(ReadyState.enuReadyState.Ok)
             End If
             '------------------------------------------------------------------------------------------------------------------------
             'D two condition for the period (Generic way)
@@ -485,7 +485,7 @@ Friend Class AU1x8606
                 ' period, a different bound style, or text that differs in spacing.
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
                 tools.traceHelp.finTrace(MyBase.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New ReadyState(ReadyState.enuReadyState.Success)
+                Return New ReadyState(ReadyState.enuReadyState.Ok)
             End If
             '------------------------------------------------------------------------------------------------------------------------
             result.Score = 100
@@ -505,7 +505,7 @@ Friend Class AU1x8606
             Throw enex
         End Try
         tools.traceHelp.finTrace(MyBase.GetType.ToString, "Test", "Ok")
-        Return New ReadyState(ReadyState.enuReadyState.Success)
+        Return New ReadyState(ReadyState.enuReadyState.Ok)
     End Function
     ''' <summary>
     ''' Phase de post test :  réinitialise la base de registre à son état précédent.
@@ -516,13 +516,13 @@ Friend Class AU1x8606
         tools.traceHelp.debutTrace(MyBase.GetType.ToString, "TestComplete")
         Try
             Dim myreadystate = My.Component.TestComplete.CommonTasks()
-            If (myreadystate.readyState <> ReadyState.enuReadyState.Success) Then
+            If (myreadystate.readyState <> ReadyState.enuReadyState.Ok) Then
                 ' When the common tasks ask to ignore previous tasks, only the files in the
                 ' working folder are closed. The restore steps below are skipped and that
                 ' state is returned to the caller.
-                If (myreadystate.readyState = ReadyState.enuReadyState.IgnorAllPreviousTasks) Then
+                If (myreadystate.readyState = ReadyState.enuReadyState.Ko) Then
                     myreadystate = My.Component.TestComplete.CloseAllFilesInJalralorFolders(paths.WorkingFolder)
-                    If (myreadystate.readyState <> ReadyState.enuReadyState.Success) Then
+                    If (myreadystate.readyState <> ReadyState.enuReadyState.Ok) Then
                         tools.traceHelp.finTrace(MyBase.GetType.ToString, "TestComplete")
                         Return myreadystate
                     End If
@@ -536,7 +536,7 @@ Friend Class AU1x8606
             My.Component.TestComplete.RestoreParamDatabase(userParameters)
             My.Component.TestComplete.CloseWorkingFile(paths.Item("File_DestinationName_1"), paths)
             myreadystate = My.Component.TestComplete.CloseOtherFiles()
-            If (myreadystate.readyState <> ReadyState.enuReadyState.Success) Then
+            If (myreadystate.readyState <> ReadyState.enuReadyState.Ok) Then
                 tools.traceHelp.finTrace(MyBase.GetType.ToString, "TestComplete")
                 Return myreadystate
             End If
@@ -545,7 +545,7 @@ Friend Class AU1x8606
             ' have closed successfully. An earlier failure returns without restoring them.
             My.Component.TestComplete.RestoreParamUser(userParameters)
             myreadystate = My.Component.TestComplete.CloseAllFilesInJalralorFolders(paths.WorkingFolder)
-            If (myreadystate.readyState <> ReadyState.enuReadyState.Success) Then
+            If (myreadystate.readyState <> ReadyState.enuReadyState.Ok) Then
                 tools.traceHelp.finTrace(MyBase.GetType.ToString, "TestComplete")
                 Return myreadystate
             End If

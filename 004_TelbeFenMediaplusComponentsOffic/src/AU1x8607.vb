@@ -371,7 +371,7 @@ Class AU1x8607
             If Not myQuery.hasSort(myqdf) Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_SRF")
-                Return New ReadyState(ReadyState.EnuReadyState.OK)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             Else
                 Dim allsorts As List(Of String()) = myQuery.getSorts(myqdf)
 
@@ -380,15 +380,15 @@ Class AU1x8607
                 If sort Is Nothing Then
                     result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
                     TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_SRF")
-                    Return New ReadyState(ReadyState.EnuReadyState.OK)
+                    Return New ReadyState(ReadyState.EnuReadyState.Ok)
                 ElseIf sort(1).ToLower() = "asc" Then
                     result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                     TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_B")
-                    Return New ReadyState(ReadyState.EnuReadyState.OK)
+                    Return New ReadyState(ReadyState.EnuReadyState.Ok)
                 ElseIf allsorts.Count > 1 Then
                     result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
                     TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_C")
-                    Return New ReadyState(ReadyState.EnuReadyState.OK)
+                    Return New ReadyState(ReadyState.EnuReadyState.Ok)
                 End If
             End If
             ' _______________________________________________
@@ -397,7 +397,7 @@ Class AU1x8607
             If myQuery.hasCondition(myqdf) Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_D")
                 TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_D")
-                Return New ReadyState(ReadyState.EnuReadyState.OK)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' Full marks require one descending sort on the contact date and no criterion.
@@ -418,7 +418,7 @@ Class AU1x8607
         End Try
 
         TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Ok")
-        Return New Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.OK)
+        Return New Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As ReadyState

@@ -72,13 +72,13 @@ Friend Class AU1x8608
 
             'S'initialise - on récupére les valeurs du registres et des propriètés de MediaPlus.
             Dim ready As AssignedUnit.ReadyState = My.Component.PreInit.initAU(Me.Resources)
-            If (ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Return ready
             End If
 
             'On vérifie que l'application à la version attendue.
             ready = My.Component.PreInit.IsValidApplication
-            If (ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return ready
             End If
@@ -137,7 +137,7 @@ Friend Class AU1x8608
 
             'On prépare à l'application Access
             Dim ready As AssignedUnit.ReadyState = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
-            If (ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return ready
             End If
@@ -198,7 +198,7 @@ Friend Class AU1x8608
 
             'on vérifie que l'application est toujours correctement FERMEE et QUE LA CLASSE INITCOMMONTASKS A BIEN ÉTÉ EXECUTEE.
             Dim ready As AssignedUnit.ReadyState = My.Component.InitComplete.CommonTasks()
-            If (ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return ready
             End If
@@ -217,7 +217,7 @@ Friend Class AU1x8608
             'on sauvegarde les propriétés de la base, ferme la base et compose le ruban.
             'Tache coomune à l'ensemble des AU du composant.
             ready = My.Component.InitComplete.FinalTasks()
-            If (ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return ready
             End If
@@ -247,7 +247,7 @@ Friend Class AU1x8608
 
             'on vérifie que l'ouverture de l'application est toujours FERMEE et QUE LA CLASSE INITCOMMONTASKS A BIEN ÉTÉ EXECUTEE
             Dim ready As AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks()
-            If (ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ready
             End If
@@ -257,83 +257,83 @@ Friend Class AU1x8608
 
             ' On vérifie si la base de données est ouverte
             ready = My.Component.PreTest.IsDatabaseOpened(Me.Paths("File_DestinationName_1"), Me.Paths)
-            If (ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ready
             End If
 
             ' On vérifie si la table " est présente dans la la base de données
             ready = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), AcObjectType.acTable)
-            If (ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ready
             End If
 
             ' On vérifie si la requete " est présente dans la la base de données
             ready = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("var_queryJoursContact_Name"), AcObjectType.acQuery)
-            If (ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ready
             End If
 
             ' On vérifie si la requète est ouverte
             ready = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("var_queryJoursContact_Name"), AcObjectType.acQuery)
-            If (ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ready
             End If
 
             ' On vérifie si la requete est active
             ready = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("var_queryJoursContact_Name"), AcObjectType.acQuery)
-            If (ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ready
             End If
 
             'on vérifie que l'agrandissement par macro de la requete est fermé.
             ready = My.Component.PreTest.IsInEditMode(False)
-            If (ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ready
             End If
 
             ' On vérifie que les modes sont valides
             ready = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), AcObjectType.acTable)
-            If (ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ready
             End If
 
             ready = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("var_queryJoursContact_Name"), AcObjectType.acQuery)
-            If (ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ready
             End If
 
             'On vérifie si la requete  est du bon types (Requete Sélection)
             ready = My.Component.PreTest.TypeQueryOK(My.Component.Resources.AuResources.GetStringValue("var_queryJoursContact_Name"), Dao.QueryDefTypeEnum.dbQSelect)
-            If (ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ready
             End If
 
             ' On vérifie que la requete à la bonne source (Table " )
             ready = My.Component.PreTest.SourceQueryOK(My.Component.Resources.AuResources.GetStringValue("var_queryJoursContact_Name"), My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"))
-            If (ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ready
             End If
 
             ' On vérifie que le champ " date " est inclus dans la requete
             ready = My.Component.PreTest.hasQueryField(My.Component.Resources.AuResources.GetStringValue("var_queryJoursContact_Name"), My.Component.Resources.AuResources.GetStringValue("var_fieldDate_Name"))
-            If (ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ready
             End If
 
             ' On vérifie que le champ " Nom " est présent dans la table " 
             ready = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), initFieldTable)
-            If (ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ready
             End If
@@ -341,7 +341,7 @@ Friend Class AU1x8608
             'on vérifie que les macros de fermeture ne sont plus dans le document. Si elles sont présentes au même tet temps que les macros d'ouverture, 
             'l'exécution de l'AU sera un échec et un message d'erreur sera présenté à l'utilisateur.
             ready = My.Component.PreTest.FinalTasks()
-            If (ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ready
             End If
@@ -388,13 +388,13 @@ Friend Class AU1x8608
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
                 ' A wrong answer still returns Ready. The failure is reported through
                 ' result.Message, and Score keeps its default from the new Result.
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             If (Not isQueryOk(query)) Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' A score of 100 is only set here, after both checks have passed.
@@ -414,7 +414,7 @@ Friend Class AU1x8608
 
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
 
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
 #End Region
@@ -427,13 +427,13 @@ Friend Class AU1x8608
         Try
 
             Dim ready As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks()
-            If (ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 ' When the common checks report NotReady, files left open in the working folder
                 ' are still closed. If that closing fails, its state is returned instead of the
                 ' original one.
-                If (ready.ReadyState = AssignedUnit.ReadyState.EnuReadyState.NotReady) Then
+                If (ready.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko) Then
                     Dim closeReady As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
-                    If (closeReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+                    If (closeReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return closeReady
                     End If
@@ -449,7 +449,7 @@ Friend Class AU1x8608
             My.Component.TestComplete.CloseWorkingFile(Me.Paths("File_DestinationName_1"), Me.Paths)
 
             ready = My.Component.TestComplete.CloseOtherFiles
-            If (ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return ready
             End If
@@ -459,7 +459,7 @@ Friend Class AU1x8608
 
             ' Commun
             ready = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
-            If (ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return ready
             End If

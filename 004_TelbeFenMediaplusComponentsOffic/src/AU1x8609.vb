@@ -121,7 +121,7 @@ Friend Class AU1x8609
             'initialisation des commandes externes
             '*************************************************
             previousState = My.Component.PreInit.initAU(Resources)
-            If previousState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If previousState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return previousState
             End If
 
@@ -129,7 +129,7 @@ Friend Class AU1x8609
             'on vérifie que l'application target est utilisable
             '*************************************************
             previousState = My.Component.PreInit.IsValidApplication()
-            If previousState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If previousState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return previousState
             End If
@@ -193,7 +193,7 @@ Friend Class AU1x8609
             ' on initialise les commandes externes liées au aus
             '*************************************************
             previousState = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
-            If previousState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If previousState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "Init")
                 Return previousState
             End If
@@ -261,7 +261,7 @@ Friend Class AU1x8609
             ' Commun à tous les AUs
             '*************************************************
             previousState = My.Component.InitComplete.CommonTasks()
-            If previousState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If previousState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "InitComplete")
                 Return previousState
             End If
@@ -287,7 +287,7 @@ Friend Class AU1x8609
             ' Commun à tous les AUs
             '*************************************************
             previousState = My.Component.InitComplete.FinalTasks()
-            If previousState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If previousState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "InitComplete")
                 Return previousState
             End If
@@ -321,7 +321,7 @@ Friend Class AU1x8609
             ' Commun à tous les AUs
             '*************************************************
             previousState = My.Component.PreTest.CommonTasks()
-            If previousState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If previousState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return previousState
             End If
@@ -337,7 +337,7 @@ Friend Class AU1x8609
             'on vérifie que le fichier mdb est ouvert standard
             '*************************************************
             previousState = My.Component.PreTest.IsDatabaseOpened(Paths("File_DestinationName_1"), Paths)
-            If previousState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If previousState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return previousState
             End If
@@ -347,7 +347,7 @@ Friend Class AU1x8609
             ' enumDbEngineObjectType.Table
             '*************************************************
             previousState = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If previousState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If previousState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return previousState
             End If
@@ -356,7 +356,7 @@ Friend Class AU1x8609
             ' on vérifie que le querrydef "compteurdept" existe
             '*************************************************
             previousState = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("var_queryCompteDept_Name"), Microsoft.Office.Interop.Access.AcObjectType.acQuery)
-            If previousState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If previousState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return previousState
             End If
@@ -365,7 +365,7 @@ Friend Class AU1x8609
             ' on vérifie que le querrydef "compteurdept" est ouvert
             '*************************************************
             previousState = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("var_queryCompteDept_Name"), Microsoft.Office.Interop.Access.AcObjectType.acQuery)
-            If previousState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If previousState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return previousState
             End If
@@ -374,7 +374,7 @@ Friend Class AU1x8609
             ' on verifie que l'objet est bien activé
             '*************************************************
             previousState = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("var_queryCompteDept_Name"), Microsoft.Office.Interop.Access.AcObjectType.acQuery)
-            If previousState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If previousState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return previousState
             End If
@@ -384,7 +384,7 @@ Friend Class AU1x8609
             ' uniquement pour les querydef
             '*************************************************
             previousState = My.Component.PreTest.IsInEditMode(False)
-            If previousState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If previousState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return previousState
             End If
@@ -393,7 +393,7 @@ Friend Class AU1x8609
             ' on vérifie que l'on a les droits nécessaires sur l'objet "tableClients"
             '*************************************************
             previousState = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If previousState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If previousState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return previousState
             End If
@@ -402,7 +402,7 @@ Friend Class AU1x8609
             ' on vérifie que l'on a les droits nécessaires sur le querydef "compteurDept"
             '*************************************************
             previousState = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("var_queryCompteDept_Name"), Microsoft.Office.Interop.Access.AcObjectType.acQuery)
-            If previousState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If previousState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return previousState
             End If
@@ -411,7 +411,7 @@ Friend Class AU1x8609
             ' on vérifie si le type de querydef "compteurDept" est OK
             '*************************************************
             previousState = My.Component.PreTest.TypeQueryOK(My.Component.Resources.AuResources.GetStringValue("var_queryCompteDept_Name"), Microsoft.Office.Interop.Access.Dao.QueryDefTypeEnum.dbQSelect)
-            If previousState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If previousState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return previousState
             End If
@@ -420,7 +420,7 @@ Friend Class AU1x8609
             ' on vérifie si la source du querydef est OK
             '*************************************************
             previousState = My.Component.PreTest.SourceQueryOK(My.Component.Resources.AuResources.GetStringValue("var_queryCompteDept_Name"), My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"))
-            If previousState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If previousState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return previousState
             End If
@@ -430,7 +430,7 @@ Friend Class AU1x8609
             ' présents dans la table
             '*************************************************
             previousState = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), initFieldTable)
-            If previousState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If previousState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return previousState
             End If
@@ -439,7 +439,7 @@ Friend Class AU1x8609
             ' Commun à tous les AUs
             '*************************************************
             previousState = My.Component.PreTest.FinalTasks()
-            If previousState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If previousState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return previousState
             End If
@@ -493,7 +493,7 @@ Friend Class AU1x8609
 
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
                 TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_A")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' An empty field list cannot hold the count alias, so it gets the same answer as a
@@ -502,7 +502,7 @@ Friend Class AU1x8609
 
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_SRF")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             Dim sqlCode As String
@@ -518,7 +518,7 @@ Friend Class AU1x8609
             If Not sqlCode.ToLower.Contains(My.Component.Resources.AuResources.GetStringValue("var_fieldCodeCli_Name").ToLower & ") as ") Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_SRF")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             '*************************************************
@@ -533,7 +533,7 @@ Friend Class AU1x8609
             If Not sqlCode.ToLower.Contains("count" & My.Component.Resources.AuResources.GetStringValue("var_fieldCodeCli_Name").ToLower & " as ") And Not sqlCode.ToLower.Contains("count" & My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name").ToLower & "." & My.Component.Resources.AuResources.GetStringValue("var_fieldCodeCli_Name").ToLower & " as ") Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             '*************************************************
@@ -550,7 +550,7 @@ Friend Class AU1x8609
 
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_D")
                 TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_D")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             '*************************************************
@@ -565,7 +565,7 @@ Friend Class AU1x8609
                 If Not queryTool.formatSQLString(criteria, False, False).ToLower.Contains(My.Component.Resources.AuResources.GetStringValue("var_fieldDepartement_Name").ToLower & "=""" & My.Component.Resources.AuResources.GetStringValue("var_departementCriteria") & """") And Not criteria.ToLower.Contains(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name").ToLower & "." & My.Component.Resources.AuResources.GetStringValue("var_fieldDepartement_Name").ToLower & "=""" & My.Component.Resources.AuResources.GetStringValue("var_departementCriteria") & """") Then
                     result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_F")
                     TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_F")
-                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
 
                 ' This searches the whole formatted SQL, not only the criteria, so " or " anywhere
@@ -573,7 +573,7 @@ Friend Class AU1x8609
                 If sqlCode.ToLower.Contains(" or ") Then
                     result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_F")
                     TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_F")
-                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
 
                 ' A HAVING clause without GROUP BY, or a second WHERE condition joined with " and
@@ -581,13 +581,13 @@ Friend Class AU1x8609
                 If sqlCode.ToLower.Contains(" having ") Or criteria.ToLower.Contains(" and ") Then
                     result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_G")
                     TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_G")
-                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
 
                 result.Score = 100
                 result.Message = My.Component.Resources.AuResources.HtmlWellDone
                 TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Ok")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             '*************************************************
@@ -603,7 +603,7 @@ Friend Class AU1x8609
             If Not listOfGroups.Contains(My.Component.Resources.AuResources.GetStringValue("var_fieldDepartement_Name").ToLower) And Not listOfGroups.Contains(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name").ToLower & "." & My.Component.Resources.AuResources.GetStringValue("var_fieldDepartement_Name").ToLower) Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_E")
                 TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_E")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             '*************************************************
@@ -615,7 +615,7 @@ Friend Class AU1x8609
             If queryTool.hasHaving(query) = False Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_E")
                 TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_E")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             '*************************************************
@@ -629,7 +629,7 @@ Friend Class AU1x8609
             If havings.Contains(" or ") Or havings.Contains(" and ") Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_G")
                 TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_G")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' The learner's text from getHavings is not lowercased here and neither is
@@ -638,7 +638,7 @@ Friend Class AU1x8609
             If Not havings.Contains(My.Component.Resources.AuResources.GetStringValue("var_fieldDepartement_Name").ToLower & "=""" & My.Component.Resources.AuResources.GetStringValue("var_departementCriteria") & """") And Not havings.Contains(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name").ToLower & "." & My.Component.Resources.AuResources.GetStringValue("var_fieldDepartement_Name").ToLower & "=""" & My.Component.Resources.AuResources.GetStringValue("var_departementCriteria") & """") Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_F")
                 TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_F")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             ' si tout est OK, on valide
             result.Score = 100
@@ -659,7 +659,7 @@ Friend Class AU1x8609
 
         TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Ok")
 
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -675,17 +675,17 @@ Friend Class AU1x8609
             ' Commun à tous les AUs
             '*************************************************
             previousState = My.Component.TestComplete.CommonTasks()
-            If previousState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If previousState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' Only a KO state closes the Office files in the working folder before returning.
                 ' Any other non-OK state returns without cleanup.
-                If previousState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.KO Then
+                If previousState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     '*************************************************
                     'on ferme tous les fichiers MS OFFICE ouverts
                     'dans les répertoires JALRALOR
                     '*************************************************
                     currentState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-                    If currentState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+                    If currentState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                         Return currentState
                     End If
@@ -710,7 +710,7 @@ Friend Class AU1x8609
             ' on ferme tous les autres fichiers
             '*************************************************
             previousState = My.Component.TestComplete.CloseOtherFiles()
-            If previousState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If previousState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return previousState
             End If
@@ -726,7 +726,7 @@ Friend Class AU1x8609
             ' qui ne remontent pas via les objets 
             '*************************************************
             previousState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-            If previousState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If previousState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return previousState
             End If

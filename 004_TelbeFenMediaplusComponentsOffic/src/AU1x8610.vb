@@ -33,7 +33,7 @@ Friend Class AU1x8610
     'Variable user param
     Private myUserParameters As New UserParameters
     'Variable common
-    Private myCommon As New Common
+    Private myCommon As New Tools.Common
     'Variable dialogbox
     Private myDialogBox As New DialogBox
     'list of string
@@ -81,13 +81,13 @@ Friend Class AU1x8610
             'Initialisation de l'unité
             myAuReady = My.Component.PreInit.initAU(Resources)
             ' If initAU does not succeed, the unit returns at once and Access is not checked.
-            If (myAuReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Succeeded) Then
+            If (myAuReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Return myAuReady
             End If
 
             'vérifie la bonne utilisation de Access
             myAuReady = My.Component.PreInit.IsValidApplication()
-            If (myAuReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Succeeded) Then
+            If (myAuReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return myAuReady
             End If
@@ -145,7 +145,7 @@ Friend Class AU1x8610
 
             ' les taches communes à l'étape
             myAuReady = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
-            If (myAuReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Succeeded) Then
+            If (myAuReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return myAuReady
             End If
@@ -201,7 +201,7 @@ Friend Class AU1x8610
 
             'traitements communs à l'étape
             myAuReady = My.Component.InitComplete.CommonTasks()
-            If (myAuReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Succeeded) Then
+            If (myAuReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return myAuReady
             End If
@@ -217,7 +217,7 @@ Friend Class AU1x8610
 
             'Les traitements de fin à l'étape
             myAuReady = My.Component.InitComplete.FinalTasks
-            If (myAuReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Succeeded) Then
+            If (myAuReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return myAuReady
             End If
@@ -254,7 +254,7 @@ Friend Class AU1x8610
 
             ' les taches communes
             myAuReady = My.Component.PreTest.CommonTasks()
-            If (myAuReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Succeeded) Then
+            If (myAuReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myAuReady
             End If
@@ -265,21 +265,21 @@ Friend Class AU1x8610
             'Vérifier que la bd Access est ouverte et correspond à la bd ciblée
             myAuReady = My.Component.PreTest.IsDatabaseOpened(Paths("File_DestinationName_1"), Paths)
             ' Checked before any object, because the later checks read the open database.
-            If (myAuReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Succeeded) Then
+            If (myAuReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myAuReady
             End If
 
             ' l'existence de la table Clients
             myAuReady = My.Component.PreTest.isObjectExist(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("var_tableClients_Name"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If (myAuReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Succeeded) Then
+            If (myAuReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myAuReady
             End If
 
             ' l'existence de la requete
             myAuReady = My.Component.PreTest.isObjectExist(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("var_queryCompteDept_Name"), Microsoft.Office.Interop.Access.AcObjectType.acQuery)
-            If (myAuReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Succeeded) Then
+            If (myAuReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myAuReady
             End If
@@ -288,33 +288,33 @@ Friend Class AU1x8610
             myAuReady = My.Component.PreTest.isObjectOpened(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("var_queryCompteDept_Name"), Microsoft.Office.Interop.Access.AcObjectType.acQuery)
             ' Existence is checked first, so this check only runs on a query that is known to
             ' be present.
-            If (myAuReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Succeeded) Then
+            If (myAuReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myAuReady
             End If
 
             ' l'activation de la requete
             myAuReady = My.Component.PreTest.isObjectActivated(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("var_queryCompteDept_Name"), Microsoft.Office.Interop.Access.AcObjectType.acQuery)
-            If (myAuReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Succeeded) Then
+            If (myAuReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myAuReady
             End If
 
             '  La base de données ni ses objets ne sont pas en cours de modification
             myAuReady = My.Component.PreTest.IsInEditMode(False)
-            If (myAuReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Succeeded) Then
+            If (myAuReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myAuReady
             End If
 
             ' Propriétés de la requête est valide
             myAuReady = My.Component.PreTest.IsValidMode(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("var_tableClients_Name"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If (myAuReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Succeeded) Then
+            If (myAuReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myAuReady
             End If
             myAuReady = My.Component.PreTest.IsValidMode(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("var_queryCompteDept_Name"), Microsoft.Office.Interop.Access.AcObjectType.acQuery)
-            If (myAuReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Succeeded) Then
+            If (myAuReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myAuReady
             End If
@@ -323,14 +323,14 @@ Friend Class AU1x8610
             myAuReady = My.Component.PreTest.TypeQueryOK(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("var_queryCompteDept_Name"), Microsoft.Office.Interop.Access.Dao.QueryDefTypeEnum.dbQSelect)
             ' A totals query is still a select query to DAO. The grouping the learner adds
             ' does not fail this check; changing the query to an action query does.
-            If (myAuReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Succeeded) Then
+            If (myAuReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myAuReady
             End If
 
             ' la requete est bien en cours sur la table client
             myAuReady = My.Component.PreTest.SourceQueryOK(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("var_queryCompteDept_Name"), CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("var_tableClients_Name"))
-            If (myAuReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Succeeded) Then
+            If (myAuReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myAuReady
             End If
@@ -339,14 +339,14 @@ Friend Class AU1x8610
             myAuReady = My.Component.PreTest.FieldTableOK(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("var_tableClients_Name"), initFieldTable)
             ' This relies on InitComplete having filled initFieldTable in this same instance.
             ' Otherwise the list is still the empty one created with the object.
-            If (myAuReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Succeeded) Then
+            If (myAuReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myAuReady
             End If
 
             'Les traitements propres à l'étape
             myAuReady = My.Component.PreTest.FinalTasks
-            If (myAuReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Succeeded) Then
+            If (myAuReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myAuReady
             End If
@@ -393,7 +393,7 @@ Friend Class AU1x8610
             If (myListField.Count = 0) Then
                 result.Message = CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Succeeded)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' réponse B : si la requete ne commpte pas le nombre de client
@@ -406,7 +406,7 @@ Friend Class AU1x8610
                 ' directly by the name.
                 result.Message = CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Succeeded)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' réponse A : si un autre champ est un champ sommait
@@ -417,7 +417,7 @@ Friend Class AU1x8610
                 If (field.ToLower.Contains(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("var_fieldTitre_Name").ToLower()) Or field.ToLower.Contains(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("var_fieldName_Name").ToLower()) Or field.ToLower.Contains(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("var_fieldAddress_Name").ToLower()) Or field.ToLower.Contains(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("var_fieldCp_Name").ToLower()) Or field.ToLower.Contains(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("var_fieldTown_Name").ToLower()) Or field.ToLower.Contains(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("var_fieldDate_Name").ToLower()) Or field.ToLower.Contains(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("var_fieldObservations_Name").ToLower())) Then
                     result.Message = CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Html_Response_A")
                     TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Succeeded)
+                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
             Next
 
@@ -427,7 +427,7 @@ Friend Class AU1x8610
                 ' grouping are right, because this rule runs before the grouping rules.
                 result.Message = CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Succeeded)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' réponse D : vérifier que la requete comporte un regroupement par departement
@@ -436,14 +436,14 @@ Friend Class AU1x8610
                 ' wrong field.
                 result.Message = CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Html_Response_D")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Succeeded)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             ElseIf (Not queryTool.getGroups(myQuerydef).Contains(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("var_tableClients_Name").ToLower() & "." & CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("var_fieldDepartement_Name").ToLower()) And Not queryTool.getGroups(myQuerydef).Contains(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("var_fieldDepartement_Name").ToLower())) Then
                 ' Both the qualified and the unqualified department name are accepted. Both
                 ' are compared in lowercase, so a mixed-case entry from getGroups would not
                 ' match.
                 result.Message = CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Html_Response_D")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Succeeded)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' réponse E : vérifier que la requete comporte le champ departement
@@ -453,7 +453,7 @@ Friend Class AU1x8610
                 ' that carries a table prefix, fails here.
                 result.Message = CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Html_Response_E")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_E")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Succeeded)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' réponse Ok 
@@ -473,7 +473,7 @@ Friend Class AU1x8610
         End Try
         ' Reached only when no feedback branch has returned.
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Succeeded)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function ' Test
 
 #End Region
@@ -493,14 +493,14 @@ Friend Class AU1x8610
             ' les taches communes
             Dim myAuReady As AssignedUnit.ReadyState
             myAuReady = My.Component.TestComplete.CommonTasks()
-            If (myAuReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Succeeded) Then
+            If (myAuReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 ' Files in the working folder are closed only when CommonTasks reports Failed.
                 ' Any other non-success state returns without closing them.
-                If (myAuReady.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Failed) Then
+                If (myAuReady.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko) Then
                     Dim myCloseReady As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     ' A failure to close takes precedence over the original state, so the
                     ' caller sees the close failure instead.
-                    If (myCloseReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Succeeded) Then
+                    If (myCloseReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return myCloseReady
                     End If
@@ -519,7 +519,7 @@ Friend Class AU1x8610
             myAuReady = My.Component.TestComplete.CloseOtherFiles
             ' A failure here returns before RestoreParamUser, so the learner's parameters are
             ' not restored on that path.
-            If (myAuReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Succeeded) Then
+            If (myAuReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return myAuReady
             End If
@@ -529,7 +529,7 @@ Friend Class AU1x8610
 
             ' Vérifier que tous les objets Access sont dans la liste des objets de l'unité
             myAuReady = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-            If (myAuReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Succeeded) Then
+            If (myAuReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return myAuReady
             End If

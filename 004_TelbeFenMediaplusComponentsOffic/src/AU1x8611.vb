@@ -65,12 +65,12 @@ Friend Class AU1x8611
 
       ' Opérations préalables
       readyState = My.Component.PreInit.initAU(Resources)
-      If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
         Return readyState
       End If
 
       readyState = My.Component.PreInit.IsValidApplication
-      If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
         Return readyState
       End If
@@ -110,7 +110,7 @@ Friend Class AU1x8611
     Try
 
       readyState = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
-      If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString, "Init")
         Return readyState
       End If
@@ -157,7 +157,7 @@ Friend Class AU1x8611
     Try
 
       readyState = My.Component.InitComplete.CommonTasks()
-      If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
         Return readyState
       End If
@@ -174,7 +174,7 @@ Friend Class AU1x8611
       My.Component.ApplicationManager.Application.DoCmd.OpenQuery(My.Component.Resources.AuResources.GetStringValue("var_queryCompteDept_Name"), Microsoft.Office.Interop.Access.AcView.acViewDesign, Microsoft.Office.Interop.Access.AcOpenDataMode.acEdit)
 
       readyState = My.Component.InitComplete.FinalTasks()
-      If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
         Return readyState
       End If
@@ -203,7 +203,7 @@ Friend Class AU1x8611
 
       readyState = My.Component.PreTest.CommonTasks()
 
-      If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return readyState
       End If
@@ -212,81 +212,81 @@ Friend Class AU1x8611
 
       '//// Open file : toujours le dernier
       readyState = My.Component.PreTest.IsDatabaseOpened(Me.Paths.Item("File_DestinationName_1"), Me.Paths)
-      If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return readyState
       End If
 
       '//// Exist Question
       readyState = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-      If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return readyState
       End If
 
       readyState = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("var_queryCompteDept_Name"), Microsoft.Office.Interop.Access.AcObjectType.acQuery)
-      If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return readyState
       End If
 
       '///// Open query
       readyState = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("var_queryCompteDept_Name"), Microsoft.Office.Interop.Access.AcObjectType.acQuery)
-      If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return readyState
       End If
 
       '///// Activated query
       readyState = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("var_queryCompteDept_Name"), Microsoft.Office.Interop.Access.AcObjectType.acQuery)
-      If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return readyState
       End If
 
       '//// Fermer EDIT
       readyState = My.Component.PreTest.IsInEditMode(False)
-      If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return readyState
       End If
 
       '//// Open object in good mode
       readyState = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-      If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return readyState
       End If
 
       readyState = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("var_queryCompteDept_Name"), Microsoft.Office.Interop.Access.AcObjectType.acQuery)
-      If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return readyState
       End If
 
       '//// Check query's type
       readyState = My.Component.PreTest.TypeQueryOK(My.Component.Resources.AuResources.GetStringValue("var_queryCompteDept_Name"), Microsoft.Office.Interop.Access.Dao.QueryDefTypeEnum.dbQSelect)
-      If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return readyState
       End If
 
       '//// Check query's source
       readyState = My.Component.PreTest.SourceQueryOK(My.Component.Resources.AuResources.GetStringValue("var_queryCompteDept_Name"), My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"))
-      If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return readyState
       End If
 
       '//// Check Field
       readyState = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), Me.initFieldTable)
-      If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return readyState
       End If
 
       readyState = My.Component.PreTest.FinalTasks()
-      If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return readyState
       End If
@@ -328,7 +328,7 @@ Friend Class AU1x8611
         ' still return Ready, because the grade travels in result, not in the ready state.
         result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
       End If
 
       Dim fields As List(Of String) = myQuery.getFields(query)
@@ -337,7 +337,7 @@ Friend Class AU1x8611
       If fields.Count <> 3 And fields.Count <> 2 Then
         result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
       End If
 
       ' Vérifie la colonne Groupe
@@ -346,7 +346,7 @@ Friend Class AU1x8611
         ' the customer code field from the output fields, and the date field from the whole SQL.
         result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
       End If
 
       ' Vérifie la présence du count
@@ -358,7 +358,7 @@ Friend Class AU1x8611
         ' the department. The patterns must match formatSQLString output exactly.
         result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_D")
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
       End If
 
@@ -367,7 +367,7 @@ Friend Class AU1x8611
         ' Reached only when the SQL does not name the date field at all.
         result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
       End If
 
       ' Vérifie la ligne group by
@@ -375,7 +375,7 @@ Friend Class AU1x8611
         ' GROUP BY must include the department, either qualified by the table or bare.
         result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_D")
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
       End If
 
       ' Vérifie le having
@@ -384,7 +384,7 @@ Friend Class AU1x8611
         ' condition must be in WHERE, which is checked next.
         result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_E")
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_E")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
       End If
 
       ' Vérifie s'il n'y a pas de between dans la condition
@@ -393,7 +393,7 @@ Friend Class AU1x8611
         ' reaches TryParse.
         result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_G")
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_G")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
       End If
 
       ' Récupère la where condition
@@ -405,7 +405,7 @@ Friend Class AU1x8611
 
         result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_F")
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_F")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
       End If
 
       ' The table prefix and "where" are removed so qualified and bare field names are compared
@@ -420,7 +420,7 @@ Friend Class AU1x8611
       If Date.TryParse(stringDate.Replace("=", "").Replace("<", "").Replace(">", "").Replace(My.Component.Resources.AuResources.GetStringValue("var_fieldDate_Name").ToLower, ""), New MyCultureInfo(1033), DateTimeStyles.None, dateParam) = False Then
         result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_G")
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_G")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
       End If
 
       ' Year and month come from resources and the day is fixed at 5. A non-numeric resource
@@ -443,7 +443,7 @@ Friend Class AU1x8611
                  (stringDate.IndexOf("=") = -1))) = False Then
         result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_G")
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_G")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
       End If
 
       ' This is the only path that sets a score. Every failed check returns before it with a
@@ -461,7 +461,7 @@ Friend Class AU1x8611
       Throw e
     End Try
     TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
   End Function
 
 #End Region
@@ -474,12 +474,12 @@ Friend Class AU1x8611
     Try
 
       readyState = My.Component.TestComplete.CommonTasks()
-      If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
         ' On Break, files in the working folder are closed before returning, so the copy is not
         ' left open.
-        If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Break Then
+        If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
           Dim closeState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
-          If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+          If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Return closeState
           End If
@@ -494,7 +494,7 @@ Friend Class AU1x8611
       My.Component.TestComplete.CloseWorkingFile(Me.Paths.Item("File_DestinationName_1"), Me.Paths)
 
       readyState = My.Component.TestComplete.CloseOtherFiles()
-      If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return readyState
       End If
@@ -503,7 +503,7 @@ Friend Class AU1x8611
 
       ' This final sweep of the working folder runs after the user parameters are restored.
       readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
-      If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return readyState
       End If

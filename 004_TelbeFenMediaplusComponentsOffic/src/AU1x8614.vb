@@ -97,13 +97,13 @@ Friend Class AU1x8614
             ' Resource initialisation must succeed first, because every later step reads names and
             ' paths from AuResources.
             Dim enuretour As ReadyState = My.Component.PreInit.initAU(Resources)
-            If enuRetour.ReadyState <> EnuReadyState.OK Then
+            If enuRetour.ReadyState <> EnuReadyState.Ok Then
                 Return enuRetour
             End If
 
             'Vérifie si l'application est compatible avec le plugin
             enuRetour = My.Component.PreInit.IsValidApplication()
-            If enuRetour.ReadyState <> EnuReadyState.OK Then
+            If enuRetour.ReadyState <> EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return enuRetour
             End If
@@ -147,7 +147,7 @@ Friend Class AU1x8614
         Try
             'Tâches communes
             Dim enuretour As ReadyState = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
-            If enuRetour.ReadyState <> EnuReadyState.OK Then
+            If enuRetour.ReadyState <> EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return enuRetour
             End If
@@ -190,7 +190,7 @@ Friend Class AU1x8614
         Try
             'Tâches communes
             Dim enuretour As ReadyState = My.Component.InitComplete.CommonTasks()
-            If enuRetour.ReadyState <> EnuReadyState.OK Then
+            If enuRetour.ReadyState <> EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return enuRetour
             End If
@@ -202,7 +202,7 @@ Friend Class AU1x8614
             initFieldClientsTable = common.getFields(CType(CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_tableClients_Name"), String), Tools.Common.paramField.name, True)
             'Tâches finales
             enuRetour = My.Component.InitComplete.FinalTasks()
-            If enuRetour.ReadyState <> EnuReadyState.OK Then
+            If enuRetour.ReadyState <> EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return enuRetour
             End If
@@ -226,7 +226,7 @@ Friend Class AU1x8614
         Try
             'Tâches communes
             Dim enuretour As ReadyState = My.Component.PreTest.CommonTasks()
-            If enuRetour.ReadyState <> EnuReadyState.OK Then
+            If enuRetour.ReadyState <> EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return enuRetour
             End If
@@ -237,7 +237,7 @@ Friend Class AU1x8614
             ' Each check returns its ReadyState at the first failure, so later checks can assume
             ' earlier ones passed. For example, FieldTableOK is reached only once the table is
             ' known to exist and is not in edit mode.
-            If enuRetour.ReadyState <> EnuReadyState.OK Then
+            If enuRetour.ReadyState <> EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return enuRetour
             End If
@@ -245,21 +245,21 @@ Friend Class AU1x8614
 
             'On teste si la Table Clients existe ? 
             enuRetour = My.Component.PreTest.isObjectExist(CType(CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_tableClients_Name"), String), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If enuRetour.ReadyState <> EnuReadyState.OK Then
+            If enuRetour.ReadyState <> EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return enuRetour
             End If
 
             'S'assurer que l'onglet courant n'est pas en mode development
             enuRetour = My.Component.PreTest.IsInEditMode(False)
-            If enuRetour.ReadyState <> EnuReadyState.OK Then
+            If enuRetour.ReadyState <> EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return enuRetour
             End If
 
             'Vérifie le mode d'affichage 
             enuRetour = My.Component.PreTest.IsValidMode(CType(CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_tableClients_Name"), String), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If enuRetour.ReadyState <> EnuReadyState.OK Then
+            If enuRetour.ReadyState <> EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return enuRetour
             End If
@@ -267,7 +267,7 @@ Friend Class AU1x8614
             'Teste si la structure de la table n'a pas été modifiée
             enuRetour = My.Component.PreTest.FieldTableOK(CType(CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_tableClients_Name"), String), initFieldClientsTable)
             ' Compares the current field names with the list captured in InitComplete.
-            If enuRetour.ReadyState <> EnuReadyState.OK Then
+            If enuRetour.ReadyState <> EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return enuRetour
             End If
@@ -276,7 +276,7 @@ Friend Class AU1x8614
             enuRetour = My.Component.PreTest.FinalTasks()
 
 
-            If enuRetour.ReadyState <> EnuReadyState.OK Then
+            If enuRetour.ReadyState <> EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return enuRetour
             End If
@@ -321,7 +321,7 @@ Friend Class AU1x8614
             If listeQuery1.Count = 0 Then
                 result.Message = CType(CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_SRF"), String)
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New ReadyState(EnuReadyState.OK)
+                Return New ReadyState(EnuReadyState.Ok)
             End If
 
             'Étape 2 :    2- Dans cette (ces) requête(s), Vérifier s’il y a une clause GROUP BY et une clause HAVING qui spécifie une selection
@@ -343,7 +343,7 @@ Friend Class AU1x8614
             If listeQuery2.Count = 0 Then
                 result.Message = CType(CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_B"), String)
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New ReadyState(EnuReadyState.OK)
+                Return New ReadyState(EnuReadyState.Ok)
             End If
 
             'Étape 3 :    3- Dans cette (ces) requête(s), Vérifier si les champs ne comportant pas un COUNT comporte les critères imposés par l'énoncé de l'énigme
@@ -363,7 +363,7 @@ Friend Class AU1x8614
             If listeQuery3.Count = 0 Then
                 result.Message = CType(CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_C"), String)
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New ReadyState(EnuReadyState.OK)
+                Return New ReadyState(EnuReadyState.Ok)
             End If
 
             ' Stays False unless some candidate's condition contains one of the two expected
@@ -400,7 +400,7 @@ Friend Class AU1x8614
                 ' A failure at this final step reuses the same message as a failure at step 2.
                 result.Message = CType(CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_B"), String)
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New ReadyState(EnuReadyState.OK)
+                Return New ReadyState(EnuReadyState.Ok)
             End If
 
             '100 si tout est bon
@@ -418,7 +418,7 @@ Friend Class AU1x8614
             Throw WindowsAppEx
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New ReadyState(EnuReadyState.OK)
+        Return New ReadyState(EnuReadyState.Ok)
     End Function
     '-------------------------------------------------'
     Public Overrides Function TestComplete() As ReadyState
@@ -428,13 +428,13 @@ Friend Class AU1x8614
             Dim enuRetour As ReadyState = My.Component.TestComplete.CommonTasks()
             ' The common tasks failed. Only FailWithMessage closes the working-folder files before
             ' returning. Any other non-OK state returns immediately with files left open.
-            If enuRetour.ReadyState <> EnuReadyState.OK Then
+            If enuRetour.ReadyState <> EnuReadyState.Ok Then
                 ' Ferme tous les fichiers ouverts dans Access avant de retourner le message 
-                If enuRetour.ReadyState = EnuReadyState.FailWithMessage Then
+                If enuRetour.ReadyState = EnuReadyState.Ko Then
                     ' If closing fails, the close result is returned instead of the original
                     ' FailWithMessage state.
                     Dim enuRetourClose As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-                    If enuRetourClose.ReadyState <> EnuReadyState.OK Then
+                    If enuRetourClose.ReadyState <> EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return enuRetourClose
                     End If
@@ -454,7 +454,7 @@ Friend Class AU1x8614
             enuRetour = My.Component.TestComplete.CloseOtherFiles()
             ' Returning here skips RestoreParamUser and the final close of the working-folder
             ' files below.
-            If enuRetour.ReadyState <> EnuReadyState.OK Then
+            If enuRetour.ReadyState <> EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return enuRetour
             End If
@@ -466,7 +466,7 @@ Friend Class AU1x8614
             enuRetour = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
             ' The registry values have already been restored by this point, so a failure here
             ' leaves only the files still open.
-            If enuRetour.ReadyState <> EnuReadyState.OK Then
+            If enuRetour.ReadyState <> EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return enuRetour
             End If

@@ -82,11 +82,11 @@ Class AU1x8615
 
             'effectue les opérateurs relatifs à l'init
             lsResult = My.Component.PreInit.initAU(Resources)
-            If (lsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then Return lsResult
+            If (lsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then Return lsResult
 
             'vérifie que le file au contenant l'énoncé est bien dans le bon context
             lsResult = My.Component.PreInit.IsValidApplication()
-            If (lsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (lsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 
                 FinTrace(Me.GetType().ToString(), "PreInit")
                 Return lsResult
@@ -132,7 +132,7 @@ Class AU1x8615
 
             'AssignedUnitModel's common tasks
             lsResult = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
-            If (lsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (lsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 
                 FinTrace(Me.GetType().ToString(), "Init")
                 Return lsResult
@@ -184,7 +184,7 @@ Class AU1x8615
 
             'AssignedUnitModel's common tasks
             lsResult = My.Component.InitComplete.CommonTasks()
-            If (lsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (lsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 
                 FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return lsResult
@@ -198,7 +198,7 @@ Class AU1x8615
 
             'final tasks
             lsResult = My.Component.InitComplete.FinalTasks()
-            If (lsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (lsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 
                 FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return lsResult
@@ -229,7 +229,7 @@ Class AU1x8615
 
             'common tasks
             lsResult = My.Component.PreTest.CommonTasks()
-            If (lsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (lsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 FinTrace(Me.GetType().ToString(), "PreTest")
                 Return lsResult
             End If
@@ -239,61 +239,61 @@ Class AU1x8615
 
             'on vérifie que le bon fichier est ouvert 
             lsResult = My.Component.PreTest.IsDatabaseOpened(Paths("File_DestinationName_1"), Paths)
-            If (lsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (lsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 FinTrace(Me.GetType().ToString(), "PreTest")
                 Return lsResult
             End If
 
             'on verifie que la requête existe
             lsResult = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("var_querySupClients_Name"), AcObjectType.acQuery)
-            If (lsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (lsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 FinTrace(Me.GetType().ToString(), "PreTest")
                 Return lsResult
             End If
 
             'on verifie que la requête est ouverte 
             lsResult = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("var_querySupClients_Name"), AcObjectType.acQuery)
-            If (lsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (lsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 FinTrace(Me.GetType().ToString(), "PreTest")
                 Return lsResult
             End If
             'on verifie que la requête est activée 
             lsResult = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("var_querySupClients_Name"), AcObjectType.acQuery)
-            If (lsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (lsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 FinTrace(Me.GetType().ToString(), "PreTest")
                 Return lsResult
             End If
 
             'on verifie que l'on est dans l'état ou les états pour passer les requetes SQL du test
             lsResult = My.Component.PreTest.IsInEditMode(False)
-            If (lsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (lsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 FinTrace(Me.GetType().ToString(), "PreTest")
                 Return lsResult
             End If
 
             'on verifie que le ou les objets sont dans le bon mode
             lsResult = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), AcObjectType.acTable)
-            If (lsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (lsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 FinTrace(Me.GetType().ToString(), "PreTest")
                 Return lsResult
             End If
 
             'on verifie que le ou les objets sont dans le bon mode
             lsResult = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("var_querySupClients_Name"), AcObjectType.acQuery)
-            If (lsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (lsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 FinTrace(Me.GetType().ToString(), "PreTest")
                 Return lsResult
             End If
 
             lsResult = My.Component.PreTest.SourceQueryOK(My.Component.Resources.AuResources.GetStringValue("var_querySupClients_Name"), My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"))
-            If (lsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (lsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 FinTrace(Me.GetType().ToString(), "PreTest")
                 Return lsResult
             End If
 
             'final tasks
             lsResult = My.Component.PreTest.FinalTasks()
-            If (lsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (lsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 FinTrace(Me.GetType().ToString(), "PreTest")
                 Return lsResult
             End If
@@ -380,7 +380,7 @@ Class AU1x8615
             If (qdfAssignedUnit.Type <> QueryDefTypeEnum.dbQDelete) Then
                 result.Message = Message
                 FinTrace(Me.GetType().ToString(), "Test", "Html_Response_SRF")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             Else
                 result.Score = 100
                 result.Message = My.Component.Resources.AuResources.HtmlWellDone
@@ -398,7 +398,7 @@ Class AU1x8615
             Throw ae
         End Try
         FinTrace(Me.GetType().ToString(), "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
 #End Region 'Test
@@ -410,13 +410,13 @@ Class AU1x8615
 
             'common tasks
             lsResult = My.Component.TestComplete.CommonTasks()
-            If (lsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (lsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 ' Only a NotReady result triggers closing the files in the working folder. If
                 ' that close also fails, its result is returned instead of the common-tasks
                 ' result. Other non-Ready states return without closing anything.
-                If (lsResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.NotReady) Then
+                If (lsResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko) Then
                     Dim lsCloseResult As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-                    If (lsCloseResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+                    If (lsCloseResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                         FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return lsCloseResult
                     End If
@@ -435,7 +435,7 @@ Class AU1x8615
             lsResult = My.Component.TestComplete.CloseOtherFiles()
             ' A non-Ready result returns here before the user parameters are restored and
             ' before the files in the working folder are closed.
-            If (lsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (lsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return lsResult
             End If
@@ -445,7 +445,7 @@ Class AU1x8615
 
             'close all files in Jalralor folders
             lsResult = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-            If (lsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (lsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return lsResult
             End If

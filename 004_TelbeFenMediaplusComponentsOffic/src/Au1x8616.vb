@@ -109,7 +109,7 @@ Friend Class AU1x8616
 #Region "Initialize Step"
     Public Overrides Function Init() As ReadyState
         TraceHelp.DebutTrace(Me.GetType.ToString, "Init")
-        Dim oFileInfoSource As Component.FileInfos
+        Dim oFileInfoSource As Client.Plugin.Base.Component.FileInfos
         Try
             'Ajouter les ressources du peigne 3
             Dim returnValue As ReadyState = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
@@ -118,16 +118,16 @@ Friend Class AU1x8616
                 Return returnValue
             End If
 
-            Dim oFoldersInfoSource As New Component.FolderInfos()
+            Dim oFoldersInfoSource As New Client.Plugin.Base.Component.FolderInfos()
             oFoldersInfoSource.SourceFolder = Paths.SourceFilePath
             oFoldersInfoSource.DestinationFolder = Paths.WorkingFolder
 
-            oFileInfoSource = New Component.FileInfos(CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_SourceName_1"), _
+            oFileInfoSource = New Client.Plugin.Base.Component.FileInfos(CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_SourceName_1"), _
             CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
             oFoldersInfoSource.FileInfosList.Add(oFileInfoSource)
             ' The copy must finish before the database is opened below, because both use the
             ' File_DestinationName_1 key.
-            Component.FileSystem.FileCopy(oFoldersInfoSource, False)
+            Client.Plugin.Base.Component.FileSystem.FileCopy(oFoldersInfoSource, False)
 
             'Base de données
             My.Component.ApplicationManager.Application.OpenCurrentDatabase(Paths.Item("File_DestinationName_1"))
@@ -406,7 +406,7 @@ Friend Class AU1x8616
             If returnValue.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' On a cancel, the files in the working folder are still closed before the cancel
                 ' state is returned. If that closing fails, its own state is returned instead.
-                If returnValue.ReadyState = ReadyState.EnuReadyState.CancelTestComplete Then
+                If returnValue.ReadyState = ReadyState.EnuReadyState.Ko Then
                     Dim closeValue As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If closeValue.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -60,7 +60,7 @@ Class AU2x8304
         Try
 
             'Verification de la présence de powerpoint et acces a la boite de dialogue d'office
-            Dim eTat As AssignedUnit.ReadyState = PowerPoint.My.Component.PreInit.isApplicationInstalled(Me.Resources)
+            Dim eTat As AssignedUnit.ReadyState = My.Component.PreInit.isApplicationInstalled(Me.Resources)
             ' Any state other than 1 is handed back unchanged so the caller can show why the unit
             ' cannot start. Every exit path calls FinTrace to pair with DebutTrace.
             If Not eTat.ReadyState = 1 Then
@@ -68,22 +68,22 @@ Class AU2x8304
                 Return eTat
             End If
 
-            eTat = PowerPoint.My.Component.PreInit.IsDialogBoxClosed(Me.Resources)
+            eTat = My.Component.PreInit.IsDialogBoxClosed(Me.Resources)
             If Not eTat.ReadyState = 1 Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return eTat
             End If
 
 
-            PowerPoint.My.Component.PreInit.CommonTasks(Me.Resources.ApplicationProcessName, Me.Resources, Me.Paths, Nothing)
+            My.Component.PreInit.CommonTasks(Me.Resources.ApplicationProcessName, Me.Resources, Me.Paths, Nothing)
 
 
             'Sauvegarde de certains parametres de l'application
-            savedUserParameters = PowerPoint.My.Component.PreInit.SaveParamApplication(Me.Resources)
+            savedUserParameters = My.Component.PreInit.SaveParamApplication(Me.Resources)
 
             'Affichage de l'application
             'Initialisation des variables du point
-            eTat = PowerPoint.My.Component.PreInit.FinalTasks(Me.Resources)
+            eTat = My.Component.PreInit.FinalTasks(Me.Resources)
             If Not eTat.ReadyState = 1 Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return eTat
@@ -120,7 +120,7 @@ Class AU2x8304
         Try
 
 
-            Dim eTat As AssignedUnit.ReadyState = PowerPoint.My.Component.Init.CommonTasks(Me.Resources, Me.Paths)
+            Dim eTat As AssignedUnit.ReadyState = My.Component.Init.CommonTasks(Me.Resources, Me.Paths)
             If Not eTat.ReadyState = 1 Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "Init")
                 Return eTat
@@ -130,7 +130,7 @@ Class AU2x8304
             ' copie des fichiers dans le dossier TempDirectWork + sous dossier du point
             Dim newFolder As New BaseComponent.FolderInfos With _
                                 {.SourceFolder = Me.Paths.SourceFilePath,
-                                 .DestinationFolder = Me.Paths.TempDirectWorkFolder(Me.Resources)}
+                                 .DestinationFolder = Me.Paths.WorkingFolder(Me.Resources)}
             ' The copy is saved under the name in File_DestinationName_1. openFile below and
             ' GetPresentation in PreTest look the file up by that same key, so the three must
             ' agree.
@@ -140,20 +140,20 @@ Class AU2x8304
 
             ' The maximise step below touches ActiveWindow only when openFile returned a
             ' presentation.
-            PowerPoint.My.Component.ApplicationManager.Application.Activate()
+            My.Component.ApplicationManager.Application.Activate()
 
             'Ouverture des fichiers
-            presentation = PowerPoint.My.Component.Init.openFile("File_DestinationName_1", Me.Resources, Me.Paths)
+            presentation = My.Component.Init.openFile("File_DestinationName_1", Me.Resources, Me.Paths)
 
             ' On selectionne la fenetre a jouer
-            If presentation IsNot Nothing Then PowerPoint.My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Microsoft.Office.Interop.PowerPoint.PpWindowState.ppWindowMaximized
+            If presentation IsNot Nothing Then My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Microsoft.Office.Interop.PowerPoint.PpWindowState.ppWindowMaximized
 
             'Sauvegarde de certains parametres de la présentation
-            PowerPoint.My.Component.Init.SaveParamPresentation(savedUserParameters)
+            My.Component.Init.SaveParamPresentation(savedUserParameters)
 
 
             'Initialisation des variables du point
-            PowerPoint.My.Component.Init.FinalTasks(Me.Resources, Me.Paths, savedUserParameters)
+            My.Component.Init.FinalTasks(Me.Resources, Me.Paths, savedUserParameters)
 
         Catch ex As WindowsApplicationException
             Tracehelp.FinTrace(Me.GetType().ToString, "Init")
@@ -187,24 +187,24 @@ Class AU2x8304
         Try
 
             ' Marquage des differents objets du fichier directWork
-            PowerPoint.My.Component.InitComplete.CommonTasks(presentation)
+            My.Component.InitComplete.CommonTasks(presentation)
 
-            PowerPoint.My.Component.InitComplete.ActiveSlide(Microsoft.Office.Interop.PowerPoint.PpViewType.ppViewNormal, 1, True)
+            My.Component.InitComplete.ActiveSlide(Microsoft.Office.Interop.PowerPoint.PpViewType.ppViewNormal, 1, True)
 
             ' NewShapeOK reads the tags set on slide 1 here through CheckTag, so they must be in
             ' place before Test runs.
-            PowerPoint.My.Component.InitComplete.TagShapes(presentation, 1, False)
+            My.Component.InitComplete.TagShapes(presentation, 1, False)
 
             shapeCount = tagTool.TagDesignSM(presentation, 0)
 
             tagTool.TagSlideMasterLayout(commonTools.GetMasterCustomLayout(presentation.Slides(1).CustomLayout.Name, presentation, 1))
 
             ' Enregistrement 
-            PowerPoint.My.Component.ApplicationManager.Application.CommandBars.ExecuteMso("FileSave")
+            My.Component.ApplicationManager.Application.CommandBars.ExecuteMso("FileSave")
 
             ' The save above comes after all tagging, so the working file is stored with the tags
             ' that PreTest and Test check.
-            Dim eTat As AssignedUnit.ReadyState = PowerPoint.My.Component.InitComplete.FinalTasks(Me.Resources, Me.Paths)
+            Dim eTat As AssignedUnit.ReadyState = My.Component.InitComplete.FinalTasks(Me.Resources, Me.Paths)
             If Not eTat.ReadyState = 1 Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "InitComplete")
                 Return eTat
@@ -239,7 +239,7 @@ Class AU2x8304
 
         Try
 
-            Dim eTat As AssignedUnit.ReadyState = PowerPoint.My.Component.PreTest.CommonTasks(Me.Resources)
+            Dim eTat As AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks(Me.Resources)
             If Not eTat.ReadyState = 1 Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return eTat
@@ -249,24 +249,24 @@ Class AU2x8304
             'Activation de powerpoint
             'Verification de la presence du Document de travail ouvert 
             'Le document directWork doit être le document actif
-            PowerPoint.My.Component.ApplicationManager.Activate(False)
+            My.Component.ApplicationManager.Activate(False)
 
             ' The same resource key used in Init to name the copied file identifies the working
             ' presentation here.
-            eTat = PowerPoint.My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, Me.presentation, Me.Resources.GetStringValue("File_DestinationName_1"))
+            eTat = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, Me.presentation, Me.Resources.GetStringValue("File_DestinationName_1"))
             If Not eTat.ReadyState = 1 Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return eTat
             End If
 
-            eTat = PowerPoint.My.Component.PreTest.IsPresentationActive(Me.Resources, Me.presentation)
+            eTat = My.Component.PreTest.IsPresentationActive(Me.Resources, Me.presentation)
             If Not eTat.ReadyState = 1 Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return eTat
             End If
 
             'Verification de la presence des tags
-            eTat = PowerPoint.My.Component.PreTest.TagOk(Me.Resources, Me.presentation)
+            eTat = My.Component.PreTest.TagOk(Me.Resources, Me.presentation)
             If Not eTat.ReadyState = 1 Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return eTat
@@ -274,20 +274,20 @@ Class AU2x8304
 
 
             'Verification de la présence de 4 slides dans le document de travail
-            eTat = PowerPoint.My.Component.PreTest.SlidesOk(Me.Resources, Me.presentation, 4)
+            eTat = My.Component.PreTest.SlidesOk(Me.Resources, Me.presentation, 4)
             If Not eTat.ReadyState = 1 Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return eTat
             End If
 
             'essaye de crée une forme autoshape dans la zone de masque du slide master
-            eTat = PowerPoint.My.Component.PreTest.NewShapeInMask(Me.Resources, 1, Me.presentation, 1, 0, 0)
+            eTat = My.Component.PreTest.NewShapeInMask(Me.Resources, 1, Me.presentation, 1, 0, 0)
             If Not eTat.ReadyState = 1 Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return eTat
             End If
 
-            eTat = PowerPoint.My.Component.PreTest.FinalTasks(Me.Resources)
+            eTat = My.Component.PreTest.FinalTasks(Me.Resources)
             If Not eTat.ReadyState = 1 Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return eTat
@@ -400,22 +400,22 @@ Class AU2x8304
         Tracehelp.DebutTrace(Me.GetType().ToString, "TestComplete")
 
         Try
-            Dim eTat As AssignedUnit.ReadyState = PowerPoint.My.Component.TestComplete.CommonTasks(Me.Resources)
+            Dim eTat As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Me.Resources)
 
             ' Any state but Ok stops normal closing. The working and template folders are closed
             ' only for NoExecute. Application settings are restored on both paths, but
             ' presentation settings are not.
             If eTat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Si l'utilisateur refuse de fermer Powerpoint
-                If eTat.ReadyState = AssignedUnit.ReadyState.EnuReadyState.NoExecute Then
-                    Dim closeState As AssignedUnit.ReadyState = PowerPoint.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.TempDirectWorkFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+                If eTat.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                    Dim closeState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If Not closeState.ReadyState = 1 Then
                         Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
                         Return closeState
                     End If
                 End If
 
-                PowerPoint.My.Component.TestComplete.RestoreParamApplication(savedUserParameters)
+                My.Component.TestComplete.RestoreParamApplication(savedUserParameters)
 
                 Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return eTat
@@ -423,13 +423,13 @@ Class AU2x8304
 
             ' Presentation settings are restored while the working file is still open, since
             ' CloseWorkingFile comes right after.
-            PowerPoint.My.Component.TestComplete.RestoreParamPresentation(savedUserParameters)
+            My.Component.TestComplete.RestoreParamPresentation(savedUserParameters)
 
             'Fermeture des fichiers
-            PowerPoint.My.Component.TestComplete.CloseWorkingFile(Me.Resources, 1)
+            My.Component.TestComplete.CloseWorkingFile(Me.Resources, 1)
 
             'procédure pour fermer tous les autres fichiers présent dans le dossier directWork
-            eTat = PowerPoint.My.Component.TestComplete.CloseOtherFiles(Me.Resources)
+            eTat = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
             If Not eTat.ReadyState = 1 Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return eTat
@@ -437,19 +437,19 @@ Class AU2x8304
 
             ' Application settings are restored only after the working file and the other files
             ' have been closed.
-            PowerPoint.My.Component.TestComplete.RestoreParamApplication(savedUserParameters)
+            My.Component.TestComplete.RestoreParamApplication(savedUserParameters)
 
             ' On ferme tous les fichiers restant du dossier TempDirectWork et template
-            eTat = PowerPoint.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.TempDirectWorkFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+            eTat = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
             If Not eTat.ReadyState = 1 Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return eTat
             End If
 
-            PowerPoint.My.Component.TestComplete.QuitAppForHiddenPresentation()
+            My.Component.TestComplete.QuitAppForHiddenPresentation()
 
             'Finalisation du point
-            eTat = PowerPoint.My.Component.TestComplete.FinalTasks(Me.Resources, Me.Paths)
+            eTat = My.Component.TestComplete.FinalTasks(Me.Resources, Me.Paths)
             If Not eTat.ReadyState = 1 Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return eTat

@@ -87,13 +87,13 @@ Friend Class AU2x8107
             ' Each check returns its own non-OK state at once, so the caller sees the first
             ' failing condition. The base PreInit runs only when all of them pass.
             Dim BaseReadyState As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.PreInit.isApplicationInstalled(Resources)
-            If BaseReadyState.ReadyState <> ReadyState.EnuReadyState.OK Then
+            If BaseReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return BaseReadyState
             End If
 
             BaseReadyState = My.Component.PreInit.IsDialogBoxClosed(Resources)
-            If BaseReadyState.ReadyState <> ReadyState.EnuReadyState.OK Then
+            If BaseReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return BaseReadyState
             End If
@@ -106,7 +106,7 @@ Friend Class AU2x8107
             userParameters = My.Component.PreInit.SaveParamApplication(Resources)
 
             BaseReadyState = My.Component.PreInit.FinalTasks(Resources)
-            If BaseReadyState.ReadyState <> ReadyState.EnuReadyState.OK Then
+            If BaseReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return BaseReadyState
             End If
@@ -129,14 +129,14 @@ Friend Class AU2x8107
         Tracehelp.DebutTrace(Me.GetType.ToString, "Init")
         Try
             Dim BaseReadyState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.Init.CommonTasks(Resources, Paths)
-            If BaseReadyState.ReadyState <> ReadyState.EnuReadyState.OK Then
+            If BaseReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "Init")
                 Return BaseReadyState
             End If
 
             Dim FoldersInfo As New Client.Plugin.Base.Component.FolderInfos
             FoldersInfo.SourceFolder = Paths.SourceFilePath
-            FoldersInfo.DestinationFolder = Paths.WorkingFolderPath(Resources)
+            FoldersInfo.DestinationFolder = Paths.WorkingFolder(Resources)
             Dim FileInfos As TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileInfos
             Try
                 ' The source and destination file names come from the resources. The working
@@ -190,7 +190,7 @@ Friend Class AU2x8107
             ' start state, normal view on slide 1, is written to the working copy on disk.
             My.Component.ApplicationManager.Application.CommandBars.ExecuteMso("FileSave")
             Dim BaseReadyState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.InitComplete.FinalTasks(Resources, Paths)
-            If BaseReadyState.ReadyState <> ReadyState.EnuReadyState.OK Then
+            If BaseReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return BaseReadyState
             End If
@@ -212,7 +212,7 @@ Friend Class AU2x8107
         Tracehelp.DebutTrace(Me.GetType.ToString, "PreTest")
         Try
             Dim BaseReadyState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks(Resources)
-            If BaseReadyState.ReadyState <> ReadyState.EnuReadyState.OK Then
+            If BaseReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return BaseReadyState
             End If
@@ -225,26 +225,26 @@ Friend Class AU2x8107
             ' that reference, so any step that fails returns its state before the test phase
             ' can run.
             BaseReadyState = My.Component.PreTest.GetPresentation(Resources, Paths, Me.presentation, CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
-            If BaseReadyState.ReadyState <> ReadyState.EnuReadyState.OK Then
+            If BaseReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return BaseReadyState
             End If
 
             BaseReadyState = My.Component.PreTest.IsPresentationActive(Resources, Me.presentation)
-            If BaseReadyState.ReadyState <> ReadyState.EnuReadyState.OK Then
+            If BaseReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return BaseReadyState
             End If
 
             BaseReadyState = My.Component.PreTest.TagOk(Resources, Me.presentation)
-            If BaseReadyState.ReadyState <> ReadyState.EnuReadyState.OK Then
+            If BaseReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return BaseReadyState
             End If
 
 
             BaseReadyState = My.Component.PreTest.FinalTasks(Resources)
-            If BaseReadyState.ReadyState <> ReadyState.EnuReadyState.OK Then
+            If BaseReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return BaseReadyState
             End If
@@ -279,7 +279,7 @@ Friend Class AU2x8107
                 result.Score = 0
                 result.Message = CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_C")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.OK)
+                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.Ok)
             End If
             ' CountTag counts the tagged slides. Fewer than 3 means tagged slides were
             ' removed, which is graded the same way as too few slides.
@@ -287,21 +287,21 @@ Friend Class AU2x8107
                 result.Score = 0
                 result.Message = CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_C")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.OK)
+                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             If presentation.Slides.Count = 4 Then
                 result.Score = 0
                 result.Message = CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_SRF")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.OK)
+                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             If presentation.Slides.Count > 4 Then
                 result.Score = 0
                 result.Message = CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_A")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.OK)
+                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' Reaching this point means the deck has exactly 3 slides and at least 3 tagged
@@ -313,7 +313,7 @@ Friend Class AU2x8107
                 result.Score = 0
                 result.Message = CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_B")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.OK)
+                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             result.Score = 100
@@ -332,7 +332,7 @@ Friend Class AU2x8107
         End Try
 
         Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.OK)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As Global.TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
@@ -340,16 +340,16 @@ Friend Class AU2x8107
 
         Try
             Dim BaseReadyState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Resources)
-            If BaseReadyState.ReadyState <> ReadyState.EnuReadyState.OK Then
+            If BaseReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' A Retry state skips closing the files in the working and template folders,
                 ' but application parameters are still restored. Any other non-OK state closes
                 ' those files first. If that close fails, the method returns before the
                 ' application parameters are restored.
-                If BaseReadyState.ReadyState <> ReadyState.EnuReadyState.Retry Then
+                If BaseReadyState.ReadyState <> ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     ' The same folder cleanup is also done on the normal path below, after the
                     ' application parameters are restored.
-                    BaseReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolderPath(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If BaseReadyState.ReadyState <> ReadyState.EnuReadyState.OK Then
+                    BaseReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
+                    If BaseReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return BaseReadyState
                     End If
@@ -367,15 +367,15 @@ Friend Class AU2x8107
             My.Component.TestComplete.CloseWorkingFile(Resources, 1)
 
             BaseReadyState = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If BaseReadyState.ReadyState <> ReadyState.EnuReadyState.OK Then
+            If BaseReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return BaseReadyState
             End If
 
             My.Component.TestComplete.RestoreParamApplication(userParameters)
 
-            BaseReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolderPath(Resources), Paths.TemplateFolder(Resources), Resources)
-            If BaseReadyState.ReadyState <> ReadyState.EnuReadyState.OK Then
+            BaseReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
+            If BaseReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return BaseReadyState
             End If
@@ -385,7 +385,7 @@ Friend Class AU2x8107
             My.Component.TestComplete.QuitAppForHiddenPresentation()
 
             BaseReadyState = My.Component.TestComplete.FinalTasks(Resources, Paths)
-            If BaseReadyState.ReadyState <> ReadyState.EnuReadyState.OK Then
+            If BaseReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return BaseReadyState
             End If

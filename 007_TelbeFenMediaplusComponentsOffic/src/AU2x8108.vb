@@ -45,7 +45,7 @@ Friend Class AU2x8108
        ''' This is set by Init and read by InitComplete. It stays Nothing when openFile returns
        ''' nothing, and TestComplete clears it on every exit.
        ''' </summary>
-       Dim presentation As PowerPoint.Presentation = Nothing
+       Dim presentation As Microsoft.Office.Interop.PowerPoint.Presentation = Nothing
 #End Region
 
 #Region "Attributs"
@@ -87,14 +87,14 @@ Friend Class AU2x8108
 
 			'vérification de la présence de PowerPoint sur le poste
 			result = My.Component.PreInit.isApplicationInstalled(MyBase.Resources)
-			If (result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ENABLED) Then
+			If (result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
 				Return result
 
 			End If
 
 			result = My.Component.PreInit.IsDialogBoxClosed(MyBase.Resources)
-			If (result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ENABLED) Then
+			If (result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
 				Return result
 
@@ -106,7 +106,7 @@ Friend Class AU2x8108
 			userParameters = My.Component.PreInit.SaveParamApplication(MyBase.Resources)
 
 			result = My.Component.PreInit.FinalTasks(MyBase.Resources)
-			If (result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ENABLED) Then
+			If (result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
 				Return result
 
@@ -142,7 +142,7 @@ Friend Class AU2x8108
 
                'save files in jalralor folders:
 			result = My.Component.Init.CommonTasks(MyBase.Resources, Paths)
-			If (result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ENABLED) Then
+			If (result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "Init")
 				Return result
 			End If
@@ -167,7 +167,7 @@ Friend Class AU2x8108
 			' presentation is still passed to InitComplete.
 			If presentation IsNot Nothing Then
                    'affichage de la fenêtre powerpoint à l'utilisateur
-                   My.Component.ApplicationManager.Application.ActiveWindow.WindowState = PowerPoint.PpWindowState.ppWindowMaximized
+                   My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Microsoft.Office.Interop.PowerPoint.PpWindowState.ppWindowMaximized
 			End If
 
 
@@ -211,7 +211,7 @@ Friend Class AU2x8108
                My.Component.InitComplete.CommonTasks(presentation)
 
                'activating the current slide
-               My.Component.InitComplete.ActiveSlide(PowerPoint.PpViewType.ppViewNormal, 2, True)
+               My.Component.InitComplete.ActiveSlide(Microsoft.Office.Interop.PowerPoint.PpViewType.ppViewNormal, 2, True)
 
                'enabling trwarning on save
                My.Component.InitComplete.testSave = False
@@ -220,7 +220,7 @@ Friend Class AU2x8108
 			dateInit = Now
 
                Dim result As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.InitComplete.FinalTasks(MyBase.Resources, Paths)
-               If (result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ENABLED) Then
+               If (result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                    Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
                    Return result
 			End If
@@ -251,7 +251,7 @@ Friend Class AU2x8108
 		Try
 			''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
 			Dim result As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks(MyBase.Resources)
-			If (result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ENABLED) Then
+			If (result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return result
 			End If
@@ -261,7 +261,7 @@ Friend Class AU2x8108
 
 
 			result = My.Component.PreTest.FinalTasks(MyBase.Resources)
-			If (result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ENABLED) Then
+			If (result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return result
 			End If
@@ -313,7 +313,7 @@ Friend Class AU2x8108
 				Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
 				' A failed check still returns ENABLED. The outcome is carried only by
 				' result.Score and result.Message, so PreTest and Test can run again.
-				Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ENABLED)
+				Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 			End If
 
 			'identifies the evaluation result
@@ -333,7 +333,7 @@ Friend Class AU2x8108
 		End Try
 
 		Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-		Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ENABLED)
+		Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 	End Function
 
 	''' <summary>
@@ -346,17 +346,17 @@ Friend Class AU2x8108
 		Try
 			''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
 			Dim result As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(MyBase.Resources)
-			If (result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ENABLED) Then
+			If (result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 				' Files in the working and template folders are closed only when the state is
 				' CLOSED. Any other state that is not ENABLED skips closing but still restores
 				' the application parameters below.
-				If (result.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.CLOSED) Then
+				If (result.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko) Then
 					'ferme tous les fichiers des dossiers Jalralor
 					Dim closeResult As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), MyBase.Resources)
 
 					' A failed close returns before RestoreParamApplication, so the
 					' application parameters are not restored on this path.
-					If (closeResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ENABLED) Then
+					If (closeResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 						Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
 						Return closeResult
 					End If
@@ -377,7 +377,7 @@ Friend Class AU2x8108
 			''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
 			'ferme tous les fichiers ouverts par l'utilisateur
 			result = My.Component.TestComplete.CloseOtherFiles(MyBase.Resources)
-			If (result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ENABLED) Then
+			If (result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
 				Return result
 			End If
@@ -387,7 +387,7 @@ Friend Class AU2x8108
 
 			'ferme tous les fichiers des dossiers Jalralor
 			result = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), MyBase.Resources)
-			If (result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ENABLED) Then
+			If (result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
 				Return result
                End If
@@ -398,7 +398,7 @@ Friend Class AU2x8108
 
                ''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
                result = My.Component.TestComplete.FinalTasks(MyBase.Resources, Paths)
-               If (result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ENABLED) Then
+               If (result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                    Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                    Return result
 			End If

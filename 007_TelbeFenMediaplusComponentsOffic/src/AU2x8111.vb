@@ -24,7 +24,7 @@ Friend Class AU2x8111
 	''' <summary>
 	''' Set in Init, refreshed in PreTest, read in Test, and cleared in TestComplete.
 	''' </summary>
-	Private presentation As PowerPoint.Presentation = Nothing
+	Private presentation As Microsoft.Office.Interop.PowerPoint.Presentation = Nothing
 
 #Region "Enumérations"
 	''' <summary>
@@ -77,7 +77,7 @@ Friend Class AU2x8111
 #Region "PreInit"
 
        Public Overrides Function PreInit() As AssignedUnit.ReadyState
-           DebutTrace(Me.GetType.ToString, "PreInit")
+           Tracehelp.DebutTrace(Me.GetType.ToString, "PreInit")
 		Dim returnedReadyState As AssignedUnit.ReadyState
 		Try
 			'Vérification de la présence de l'application
@@ -85,14 +85,14 @@ Friend Class AU2x8111
 			' An early return skips CommonTasks and SaveParamApplication, so userParameters
 			' stays unset.
 			If Not returnedReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
-				FinTrace(Me.GetType.ToString, "PreInit")
+				Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
 				Return returnedReadyState
 			End If
 
 			'Vérifie si une boite de dialogue est ouverte
 			returnedReadyState = My.Component.PreInit.IsDialogBoxClosed(Me.Resources)
 			If Not returnedReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
-				FinTrace(Me.GetType.ToString, "PreInit")
+				Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
 				Return returnedReadyState
 			End If
 
@@ -105,21 +105,21 @@ Friend Class AU2x8111
                'Taches finales 
                returnedReadyState = My.Component.PreInit.FinalTasks(Me.Resources)
                If Not returnedReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                   FinTrace(Me.GetType.ToString, "PreInit")
+                   Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                    Return returnedReadyState
                End If
 
            Catch exp As WindowsApplicationException
-               FinTrace(Me.GetType.ToString, "PreInit")
+               Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                Throw
            Catch exp As Exception
                Dim appexcp As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, exp)
                appexcp.ErrorNumber = enuExceptionNumber.AU2x8111_preinit_error
                Trace.TraceError("Error : " & appexcp.ToString)
-               FinTrace(Me.GetType.ToString, "PreInit")
+               Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                Throw appexcp
            End Try
-           FinTrace(Me.GetType.ToString, "PreInit")
+           Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
            Return MyBase.PreInit()
        End Function
 
@@ -128,14 +128,14 @@ Friend Class AU2x8111
 #Region "Init"
 
        Public Overrides Function Init() As AssignedUnit.ReadyState
-           DebutTrace(Me.GetType.ToString, "Init")
+           Tracehelp.DebutTrace(Me.GetType.ToString, "Init")
            Dim returnedReadyState As AssignedUnit.ReadyState
            Dim file As Client.Plugin.Base.Component.FileInfos
            Try
                'Teste commun dès le début des tps
 			returnedReadyState = My.Component.Init.CommonTasks(Me.Resources, Me.Paths)
 			If Not returnedReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
-				FinTrace(Me.GetType.ToString, "Init")
+				Tracehelp.FinTrace(Me.GetType.ToString, "Init")
 				Return returnedReadyState
                End If
 
@@ -170,19 +170,19 @@ Friend Class AU2x8111
                My.Component.Init.FinalTasks(Me.Resources, Me.Paths, userParameters)
 
            Catch exp As WindowsApplicationException
-               FinTrace(Me.GetType.ToString, "Init")
+               Tracehelp.FinTrace(Me.GetType.ToString, "Init")
                Throw
            Catch exp As Exception
                Dim appexcp As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, exp)
                appexcp.ErrorNumber = enuExceptionNumber.AU2x8111_init_error
                Trace.TraceError("Error : " & appexcp.ToString)
-               FinTrace(Me.GetType.ToString, "Init")
+               Tracehelp.FinTrace(Me.GetType.ToString, "Init")
                Throw appexcp
 		Finally
 			' Runs on every exit from the Try, including the rethrows above.
 			file = Nothing
            End Try
-           FinTrace(Me.GetType.ToString, "Init")
+           Tracehelp.FinTrace(Me.GetType.ToString, "Init")
            Return MyBase.Init()
        End Function
 
@@ -191,7 +191,7 @@ Friend Class AU2x8111
 #Region "InitComplete"
 
        Public Overrides Function InitComplete() As AssignedUnit.ReadyState
-           DebutTrace(Me.GetType.ToString, "InitComplete")
+           Tracehelp.DebutTrace(Me.GetType.ToString, "InitComplete")
            Try
                'Teste commun dès le début des tps
                My.Component.InitComplete.CommonTasks(presentation)
@@ -226,21 +226,21 @@ Friend Class AU2x8111
                returnedReadyState = My.Component.InitComplete.FinalTasks(Me.Resources, Me.Paths)
 
                If Not returnedReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                   FinTrace(Me.GetType.ToString, "InitComplete")
+                   Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
                    Return returnedReadyState
                End If
 
            Catch exp As WindowsApplicationException
-               FinTrace(Me.GetType.ToString, "InitComplete")
+               Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
                Throw
            Catch exp As Exception
                Dim appexcp As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, exp)
                appexcp.ErrorNumber = enuExceptionNumber.AU2x8111_initcomplete_error
                Trace.TraceError("Error : " & appexcp.ToString)
-               FinTrace(Me.GetType.ToString, "InitComplete")
+               Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
                Throw appexcp
            End Try
-           FinTrace(Me.GetType.ToString, "InitComplete")
+           Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
            Return MyBase.InitComplete()
        End Function
 
@@ -249,13 +249,13 @@ Friend Class AU2x8111
 #Region "PreTest"
 
        Public Overrides Function PreTest() As AssignedUnit.ReadyState
-           DebutTrace(Me.GetType.ToString, "PreTest")
+           Tracehelp.DebutTrace(Me.GetType.ToString, "PreTest")
            Dim returnedReadyState As AssignedUnit.ReadyState
            Try
                'Teste communs dès le début des tps
                returnedReadyState = My.Component.PreTest.CommonTasks(Me.Resources)
                If Not returnedReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                   FinTrace(Me.GetType.ToString, "PreTest")
+                   Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                    Return returnedReadyState
                End If
 
@@ -266,49 +266,49 @@ Friend Class AU2x8111
                returnedReadyState = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, presentation, Me.Resources.GetStringValue("File_DestinationName_1"))
                ' Each check below uses presentation, so this call must stay ahead of them.
                If Not returnedReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                   FinTrace(Me.GetType.ToString, "PreTest")
+                   Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                    Return returnedReadyState
                End If
 
                'Verrification que le fichier contrôlé est la fenetre active
                returnedReadyState = My.Component.PreTest.IsPresentationActive(Me.Resources, presentation)
                If Not returnedReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                   FinTrace(Me.GetType.ToString, "PreTest")
+                   Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                    Return returnedReadyState
                End If
 
                'Vérification que le fichier ne contient aucun code interdit
                returnedReadyState = My.Component.PreTest.TagOk(Me.Resources, presentation)
                If Not returnedReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                   FinTrace(Me.GetType.ToString, "PreTest")
+                   Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                    Return returnedReadyState
                End If
 
                'Vérification du nombre de diapos
                returnedReadyState = Slides111Ok(presentation, 5)
                If Not returnedReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                   FinTrace(Me.GetType.ToString, "PreTest")
+                   Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                    Return returnedReadyState
                End If
 
                'Taches finales 
                returnedReadyState = My.Component.PreTest.FinalTasks(Me.Resources)
                If Not returnedReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                   FinTrace(Me.GetType.ToString, "PreTest")
+                   Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                    Return returnedReadyState
                End If
 
            Catch exp As WindowsApplicationException
-               FinTrace(Me.GetType.ToString, "PreTest")
+               Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                Throw
            Catch exp As Exception
                Dim appexcp As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, exp)
                appexcp.ErrorNumber = enuExceptionNumber.AU2x8111_pretest_error
                Trace.TraceError("Error : " & appexcp.ToString)
-               FinTrace(Me.GetType.ToString, "PreTest")
+               Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                Throw appexcp
            End Try
-           FinTrace(Me.GetType.ToString, "PreTest")
+           Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
            Return MyBase.PreTest()
        End Function
 
@@ -325,7 +325,7 @@ Friend Class AU2x8111
            Dim returnedReadyState As AssignedUnit.ReadyState
            Dim objTag As New Tag
 
-           DebutTrace(Me.GetType.ToString, "Test")
+           Tracehelp.DebutTrace(Me.GetType.ToString, "Test")
            ' Assigned before the Try, so the caller gets a fresh Result even when an exception is
            ' thrown below.
            result = New Client.Plugin.Interfaces.AssignedUnit.Result
@@ -336,7 +336,7 @@ Friend Class AU2x8111
                If Not objTag.CheckTag(presentation.Slides(2), "JALRALOR3") Then 'Contrôle de la diapo 2
                    result.Score = 0
                    result.Message = Me.Resources.GetStringValue("Html_Response_SRF")
-                   FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
+                   Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                End If
 
@@ -344,7 +344,7 @@ Friend Class AU2x8111
                If Not objTag.CheckTag(presentation.Slides(3), "JALRALOR4") Then 'Contrôle de la diapo 3
                    result.Score = 0
                    result.Message = Me.Resources.GetStringValue("Html_Response_B")
-                   FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
+                   Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                End If
 
@@ -356,7 +356,7 @@ Friend Class AU2x8111
                    ' 2, 5 on slides 1 to 5.
                    result.Score = 0
                    result.Message = Me.Resources.GetStringValue("Html_Response_C")
-                   FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
+                   Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                End If
 
@@ -364,18 +364,18 @@ Friend Class AU2x8111
                result.Message = Me.Resources.HtmlWellDone
 
            Catch exp As WindowsApplicationException
-               FinTrace(Me.GetType.ToString, "Test")
+               Tracehelp.FinTrace(Me.GetType.ToString, "Test")
                Throw
            Catch exp As Exception
                Dim appexcp As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, exp)
                appexcp.ErrorNumber = enuExceptionNumber.AU2x8111_test_error
                Trace.TraceError("Error : " & appexcp.ToString)
-               FinTrace(Me.GetType.ToString, "Test")
+               Tracehelp.FinTrace(Me.GetType.ToString, "Test")
                Throw appexcp
            Finally
                objTag = Nothing
            End Try
-           FinTrace(Me.GetType.ToString, "Test", "Ok")
+           Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
            Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
        End Function
 
@@ -385,7 +385,7 @@ Friend Class AU2x8111
 #Region "TestComplete"
 
        Public Overrides Function TestComplete() As AssignedUnit.ReadyState
-           DebutTrace(Me.GetType.ToString, "TestComplete")
+           Tracehelp.DebutTrace(Me.GetType.ToString, "TestComplete")
            Dim returnedReadyState As AssignedUnit.ReadyState
            Try
                returnedReadyState = My.Component.TestComplete.CommonTasks(Me.Resources)
@@ -394,10 +394,10 @@ Friend Class AU2x8111
                    ' A process-kill failure leaves files open in the course folders, so those
                    ' files are closed before anything else. If that close fails, its state is
                    ' returned instead of the original one.
-                   If returnedReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.processkiller_error Then
+                   If returnedReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                        Dim readyState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                        If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                           FinTrace(Me.GetType.ToString, "TestComplete")
+                           Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                            Return readyState
                        End If
                    End If
@@ -405,7 +405,7 @@ Friend Class AU2x8111
                    My.Component.TestComplete.RestoreParamApplication(userParameters)
                    ' On every non-Ok path from CommonTasks, the application parameters have
                    ' already been restored by this point.
-                   FinTrace(Me.GetType.ToString, "TestComplete")
+                   Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                    Return returnedReadyState
                End If
 
@@ -420,7 +420,7 @@ Friend Class AU2x8111
                ' The presentation parameters are restored before the working file is closed,
                ' while that file is still open. Keep that order.
                If Not returnedReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                   FinTrace(Me.GetType.ToString, "TestComplete")
+                   Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                    Return returnedReadyState
                End If
 
@@ -432,7 +432,7 @@ Friend Class AU2x8111
                ' This runs after the application parameters are restored, as a final sweep for
                ' files still open in the course folders.
                If Not returnedReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                   FinTrace(Me.GetType.ToString, "TestComplete")
+                   Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                    Return returnedReadyState
                End If
 
@@ -442,25 +442,25 @@ Friend Class AU2x8111
                'Taches finales 
                returnedReadyState = My.Component.TestComplete.FinalTasks(Me.Resources, Me.Paths)
                If Not returnedReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                   FinTrace(Me.GetType.ToString, "TestComplete")
+                   Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                    Return returnedReadyState
                End If
 
            Catch exp As WindowsApplicationException
-               FinTrace(Me.GetType.ToString, "TestComplete")
+               Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                Throw
            Catch exp As Exception
                Dim appexcp As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, exp)
                appexcp.ErrorNumber = enuExceptionNumber.AU2x8111_testcomplete_error
                Trace.TraceError("Error : " & appexcp.ToString)
-               FinTrace(Me.GetType.ToString, "TestComplete")
+               Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                Throw appexcp
            Finally
                ' Runs on every exit, early returns included, so a later run never reuses the
                ' presentation reference.
                presentation = Nothing
            End Try
-           FinTrace(Me.GetType.ToString, "TestComplete")
+           Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
            ' Reached only when every cleanup step returned Ok.
            Return MyBase.TestComplete()
        End Function
@@ -471,12 +471,12 @@ Friend Class AU2x8111
 
 #Region "Méthodes privées"
 
-       Private Function Slides111Ok(ByVal presentation As PowerPoint.Presentation, ByVal iStartSlidesCount As Int32) As AssignedUnit.ReadyState
+       Private Function Slides111Ok(ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation, ByVal iStartSlidesCount As Int32) As AssignedUnit.ReadyState
            Dim objTag As New Tag
            Dim slideState As Tag.SlideState
            Dim messageBoxObj As New MessageBoxContent
 
-           DebutTrace(Me.GetType.ToString, "Slides111Ok")
+           Tracehelp.DebutTrace(Me.GetType.ToString, "Slides111Ok")
 
            ' This call runs before the Try, so an exception from it is not wrapped with
            ' AU2x8111_slides111ok_error.
@@ -489,22 +489,22 @@ Friend Class AU2x8111
                    messageBoxObj.Title = Me.Resources.GetStringValue("MessageBox_Title_Warning")
                    messageBoxObj.Buttons = System.Windows.Forms.MessageBoxButtons.OK
                    messageBoxObj.Icon = System.Windows.Forms.MessageBoxIcon.Exclamation
-                   FinTrace(Me.GetType.ToString, "Slides111Ok", "ShowDialogAndStartAgain")
+                   Tracehelp.FinTrace(Me.GetType.ToString, "Slides111Ok", "ShowDialogAndStartAgain")
                    ' Asks the caller to show the dialog and restart, rather than treating the
                    ' wrong slide count as an error.
-                   Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.showdialogandstartagain, messageBoxObj)
+                   Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, messageBoxObj)
                End If
-               FinTrace(Me.GetType.ToString, "Slides111Ok", "Ok")
+               Tracehelp.FinTrace(Me.GetType.ToString, "Slides111Ok", "Ok")
                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
            Catch exp As WindowsApplicationException
-               FinTrace(Me.GetType.ToString, "Slides111Ok")
+               Tracehelp.FinTrace(Me.GetType.ToString, "Slides111Ok")
                Throw
            Catch exp As Exception
                Dim appexcp As New WindowsApplicationException("Une erreur est survenue durant la phase de vérification de la fonction Slides111Ok", exp)
                appexcp.ErrorNumber = enuExceptionNumber.AU2x8111_slides111ok_error
                Trace.TraceError("Error : " & appexcp.ToString)
-               FinTrace(Me.GetType.ToString, "Slides111Ok")
+               Tracehelp.FinTrace(Me.GetType.ToString, "Slides111Ok")
                Throw appexcp
            End Try
        End Function

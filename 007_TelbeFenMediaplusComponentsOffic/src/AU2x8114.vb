@@ -79,13 +79,13 @@ Friend Class AU2x8114
         Try
 
             readystateret = My.Component.PreInit.isApplicationInstalled(resources)
-            If Not readystateret.ReadyState = ReadyState.EnuReadyState.OK Then
+            If Not readystateret.ReadyState = ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return readystateret
             End If
 
             readystateret = My.Component.PreInit.IsDialogBoxClosed(resources)
-            If Not readystateret.ReadyState = ReadyState.EnuReadyState.OK Then
+            If Not readystateret.ReadyState = ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return readystateret
             End If
@@ -96,7 +96,7 @@ Friend Class AU2x8114
             UserParameters = My.Component.PreInit.SaveParamApplication(resources)
 
             readystateret = My.Component.PreInit.FinalTasks(resources)
-            If Not readystateret.ReadyState = ReadyState.EnuReadyState.OK Then
+            If Not readystateret.ReadyState = ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return readystateret
             End If
@@ -126,13 +126,13 @@ Friend Class AU2x8114
 
         Try
             readystateRet = My.Component.Init.CommonTasks(resources, Paths)
-            If Not readystateRet.ReadyState = ReadyState.EnuReadyState.OK Then
+            If Not readystateRet.ReadyState = ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return readystateRet
             End If
             ' The source file is copied into the unit's working folder, and the copy is the
             ' file opened below.
-            Dim folderInfos As New FolderInfos() With {.SourceFolder = Paths.SourceFilePath, .DestinationFolder = Paths.Item(resources)}
+            Dim folderInfos As New FolderInfos() With {.SourceFolder = Paths.SourceFilePath, .DestinationFolder = Paths.WorkingFolder(resources)}
 
             filesInfos = New FileInfos(resources.GetStringValue("File_SourceName_1"), resources.GetStringValue("File_DestinationName_1"))
             folderInfos.FileInfosList.Add(filesInfos)
@@ -206,7 +206,7 @@ Friend Class AU2x8114
             ApplicationManager.Application.CommandBars.ExecuteMso("FileSave")
 
             Dim readystateRet = My.Component.InitComplete.FinalTasks(resources, Paths)
-            If Not readystateRet.ReadyState = ReadyState.EnuReadyState.OK Then
+            If Not readystateRet.ReadyState = ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return readystateRet
             End If
@@ -233,38 +233,38 @@ Friend Class AU2x8114
         Try
             assignedUnitState = My.Component.PreTest.CommonTasks(resources)
 
-            If Not assignedUnitState.ReadyState = ReadyState.EnuReadyState.OK Then
+            If Not assignedUnitState.ReadyState = ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return assignedUnitState
             End If
 
             ApplicationManager.Activate(False)
             assignedUnitState = My.Component.PreTest.GetPresentation(resources, Paths, presentation, resources.GetStringValue("File_DestinationName_1"))
-            If Not assignedUnitState.ReadyState = ReadyState.EnuReadyState.OK Then
+            If Not assignedUnitState.ReadyState = ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return assignedUnitState
             End If
 
             assignedUnitState = My.Component.PreTest.IsPresentationActive(resources, presentation)
-            If Not assignedUnitState.ReadyState = ReadyState.EnuReadyState.OK Then
+            If Not assignedUnitState.ReadyState = ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return assignedUnitState
             End If
 
             assignedUnitState = My.Component.PreTest.TagOk(resources, presentation)
-            If Not assignedUnitState.ReadyState = ReadyState.EnuReadyState.OK Then
+            If Not assignedUnitState.ReadyState = ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return assignedUnitState
             End If
 
             assignedUnitState = My.Component.PreTest.SlidesOk(resources, presentation, 5)
-            If Not assignedUnitState.ReadyState = ReadyState.EnuReadyState.OK Then
+            If Not assignedUnitState.ReadyState = ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return assignedUnitState
             End If
 
             assignedUnitState = My.Component.PreTest.TagShapeOk(resources, presentation, 2, "JALRALOR2", stateShape, False)
-            If Not assignedUnitState.ReadyState = ReadyState.EnuReadyState.OK Then
+            If Not assignedUnitState.ReadyState = ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return assignedUnitState
             End If
@@ -272,14 +272,14 @@ Friend Class AU2x8114
             ' This passes the paragraph count captured in InitComplete, so the check depends
             ' on InitComplete having run in the same instance.
             assignedUnitState = My.Component.PreTest.IsNumberparagraphOK(resources, presentation, 2, stateShape.ShapeIndex, numberParagraphs)
-            If Not assignedUnitState.ReadyState = ReadyState.EnuReadyState.OK Then
+            If Not assignedUnitState.ReadyState = ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return assignedUnitState
             End If
 
             assignedUnitState = My.Component.PreTest.FinalTasks(resources)
 
-            If Not assignedUnitState.ReadyState = ReadyState.EnuReadyState.OK Then
+            If Not assignedUnitState.ReadyState = ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return assignedUnitState
             End If
@@ -333,7 +333,7 @@ Friend Class AU2x8114
                 result.Score = 0
                 result.Message = resources.GetStringValue("Html_Response_SRF")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New ReadyState(ReadyState.EnuReadyState.OK)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' Both corrections must appear at least once. Missing either one scores 0.
@@ -341,7 +341,7 @@ Friend Class AU2x8114
                 result.Score = 0
                 result.Message = resources.GetStringValue("Html_Response_B")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New ReadyState(ReadyState.EnuReadyState.OK)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' Only 0 or 100 are ever set; there is no partial score.
@@ -362,7 +362,7 @@ Friend Class AU2x8114
             common = Nothing
         End Try
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New ReadyState(ReadyState.EnuReadyState.OK)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
     End Function
 
 
@@ -374,12 +374,12 @@ Friend Class AU2x8114
 
             ' On a non-OK state, application settings and dictionaries are still restored
             ' before that state is returned. RE_INIT also closes the working folders first.
-            If Not readystateRet.ReadyState = ReadyState.EnuReadyState.OK Then
-                If readystateRet.ReadyState = ReadyState.EnuReadyState.RE_INIT Then
-                    Dim assignedUnitState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.Item(resources), Paths.TemplateFolder(resources), resources)
+            If Not readystateRet.ReadyState = ReadyState.EnuReadyState.Ok Then
+                If readystateRet.ReadyState = ReadyState.EnuReadyState.Ko Then
+                    Dim assignedUnitState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(resources), Paths.TemplateFolder(resources), resources)
                     ' If closing files fails on the RE_INIT path, the method returns before
                     ' application settings and dictionaries are restored.
-                    If Not assignedUnitState.ReadyState = ReadyState.EnuReadyState.OK Then
+                    If Not assignedUnitState.ReadyState = ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return assignedUnitState
                     End If
@@ -400,15 +400,15 @@ Friend Class AU2x8114
 
             ' A failure here returns before application settings are restored and before the
             ' dictionaries are cleaned.
-            If Not readystateRet.ReadyState = ReadyState.EnuReadyState.OK Then
+            If Not readystateRet.ReadyState = ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return readystateRet
             End If
 
             My.Component.TestComplete.RestoreParamApplication(userParameters)
 
-            readystateRet = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.Item(resources), Paths.TemplateFolder(resources), resources)
-            If Not readystateRet.ReadyState = ReadyState.EnuReadyState.OK Then
+            readystateRet = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(resources), Paths.TemplateFolder(resources), resources)
+            If Not readystateRet.ReadyState = ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return readystateRet
             End If
@@ -418,7 +418,7 @@ Friend Class AU2x8114
             My.Component.TestComplete.QuitAppForHiddenPresentation()
 
             readystateRet = My.Component.TestComplete.FinalTasks(resources, Paths)
-            If Not readystateRet.ReadyState = ReadyState.EnuReadyState.OK Then
+            If Not readystateRet.ReadyState = ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return readystateRet
             End If

@@ -73,13 +73,13 @@ Friend Class AU2x8116
 
             ' Vérifications d'usage
             result = My.Component.PreInit.isApplicationInstalled(Resources)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ok Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return result
             End If
 
             result = My.Component.PreInit.IsDialogBoxClosed(Resources)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ok Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return result
             End If
@@ -92,7 +92,7 @@ Friend Class AU2x8116
 
             'Final tasks
             result = My.Component.PreInit.FinalTasks(Resources)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ok Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return result
             End If
@@ -134,7 +134,7 @@ Friend Class AU2x8116
             result = My.Component.Init.CommonTasks(Resources, Paths)
 
 
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ok Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Init")
                 Return result
             End If
@@ -212,7 +212,7 @@ Friend Class AU2x8116
             ' Tâches Finales
             Dim result As ReadyState
             result = My.Component.InitComplete.FinalTasks(Resources, Paths)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ok Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return result
             End If
@@ -258,7 +258,7 @@ Friend Class AU2x8116
             ' Tâches communes
             result = My.Component.PreTest.CommonTasks(Resources)
             ' Returning here leaves a previously open find or replace dialog closed.
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ok Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return result
             End If
@@ -279,35 +279,35 @@ Friend Class AU2x8116
 
             ' Récupération du Document travaillé dans la doctrine 6.3 (si besoin)
             result = My.Component.PreTest.GetPresentation(Resources, Paths, presentation, Resources.GetStringValue("File_DestinationName_1"))
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ok Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return result
             End If
 
             ' check that presentation is active (cannot use tools in a deactivated file)
             result = My.Component.PreTest.IsPresentationActive(Resources, presentation)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ok Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return result
             End If
 
             ' check that tag was not modified
             result = My.Component.PreTest.TagOk(Resources, presentation)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ok Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return result
             End If
 
             ' check that slide was not modified
             result = My.Component.PreTest.SlidesOk(Resources, presentation, 5)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ok Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return result
             End If
 
             ' check that shapes were not added or suppressed
             result = ShapesOk(presentation)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ok Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return result
             End If
@@ -317,14 +317,14 @@ Friend Class AU2x8116
             ' -----------------------------------------------------------------------------------
             ' Contrôle de la validité des paragraphes modifiés et des paragraphes suivants s'ils existent.
             result = My.Component.PreTest.AllParagraphsCorrect(Resources, presentation)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ok Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return result
             End If
 
             ' Tâches Finales
             result = My.Component.PreTest.FinalTasks(Resources)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ok Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return result
             End If
@@ -385,7 +385,7 @@ Friend Class AU2x8116
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_SRF")
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_SRF")
-                Return New ReadyState(ReadyState.EnuReadyState.ok)
+                Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' LES MODIFICATIONS ONT ÉTÉ APPORTÉES ET SAUVEGARDÉES.
@@ -394,7 +394,7 @@ Friend Class AU2x8116
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
-                Return New ReadyState(ReadyState.EnuReadyState.ok)
+                Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' TOUTES LES MODIFICATIONS N'ONT PAS ÉTÉ APPORTÉES.
@@ -402,7 +402,7 @@ Friend Class AU2x8116
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_C").Replace("#1", expectedAid.ToString())
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_C")
-                Return New ReadyState(ReadyState.EnuReadyState.ok)
+                Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' FÉLICITATIONS: VOUS AVEZ EFFECTUÉ CORRECTEMENT CE SUPPORT.
@@ -423,7 +423,7 @@ Friend Class AU2x8116
             commonTools = Nothing
         End Try
         Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
-        Return New ReadyState(ReadyState.EnuReadyState.ok)
+        Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -452,14 +452,14 @@ Friend Class AU2x8116
             ' Files in the working folders are closed only on ko. For any other non-ok state, only
             ' the application settings are restored before returning, and presentation settings
             ' are never restored on this path.
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ok Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' If a tool id launched, available actions have to be tried before raising any exception
-                If result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.ko Then
+                If result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
 
                     ' Close jalralor files
                     result = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ok Then
+                    If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return result
                     End If
@@ -481,7 +481,7 @@ Friend Class AU2x8116
 
             ' close other files based on file extension (doc, xls, ppt,...)
             result = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ok Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return result
             End If
@@ -491,7 +491,7 @@ Friend Class AU2x8116
 
             ' Fermeture du fichier hors JALRALOR
             result = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ok Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return result
             End If
@@ -501,7 +501,7 @@ Friend Class AU2x8116
 
             ' Tâches Finales
             result = My.Component.TestComplete.FinalTasks(Resources, Paths)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ok Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return result
             End If
@@ -557,18 +557,18 @@ Friend Class AU2x8116
                 ' read.
                 If presentation.Slides.Item(contslide).Shapes.Count <> 2 Then
                     Tracehelp.FinTrace(Me.GetType().ToString(), "ShapesOk", "ShowDialogAndStartAgain")
-                    Return New ReadyState(ReadyState.EnuReadyState.koAndStepReset, messageContent)
+                    Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, messageContent)
                 End If
                 ' Or does not short-circuit, so both tags are always checked.
                 If Not tagHelper.CheckTag(presentation.Slides.Item(contslide).Shapes.Item(1), "JALRALOR1") Or _
                     Not tagHelper.CheckTag(presentation.Slides.Item(contslide).Shapes.Item(2), "JALRALOR2") Then
                     Tracehelp.FinTrace(Me.GetType().ToString(), "ShapesOk", "ShowDialogAndStartAgain")
-                    Return New ReadyState(ReadyState.EnuReadyState.koAndStepReset, messageContent)
+                    Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, messageContent)
                 End If
             Next
 
             Tracehelp.FinTrace(Me.GetType().ToString(), "ShapesOk", "Ok")
-            Return New ReadyState(ReadyState.EnuReadyState.ok)
+            Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
         Catch rapExc As WindowsApplicationException
             Tracehelp.FinTrace(Me.GetType().ToString(), "ShapesOk")
@@ -579,7 +579,7 @@ Friend Class AU2x8116
             rapExc.ErrorNumber = enuExceptionNumber.AU2x8116_shapesok_error
             Trace.TraceError("Error : " + rapExc.ToString)
             Tracehelp.FinTrace(Me.GetType().ToString(), "ShapesOk")
-            Return New ReadyState(ReadyState.EnuReadyState.koAndStepReset, messageContent)
+            Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, messageContent)
 
         Finally
             tagHelper = Nothing

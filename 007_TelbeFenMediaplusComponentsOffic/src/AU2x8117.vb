@@ -50,12 +50,12 @@ Friend Class AU2x8117
    readyState = My.Component.PreInit.isApplicationInstalled(Resources)
    ' Each gate stops PreInit at the first state that is not ReadyPPObject and hands that state to
    ' the caller unchanged.
-   If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyPPObject Then
+   If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
     Tracehelp.FinTrace(Me.GetType.ToString, System.Reflection.MethodInfo.GetCurrentMethod().Name)
     Return readyState
    End If
    readyState = My.Component.PreInit.IsDialogBoxClosed(Resources)
-   If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyPPObject Then
+   If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
     Tracehelp.FinTrace(Me.GetType.ToString, System.Reflection.MethodInfo.GetCurrentMethod().Name)
     Return readyState
    End If
@@ -64,7 +64,7 @@ Friend Class AU2x8117
    ' leaves userParameters as Nothing.
    userParameters = My.Component.PreInit.SaveParamApplication(Resources)
    readyState = My.Component.PreInit.FinalTasks(Resources)
-   If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyPPObject Then
+   If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
     Tracehelp.FinTrace(Me.GetType.ToString, System.Reflection.MethodInfo.GetCurrentMethod().Name)
     Return readyState
    End If
@@ -90,7 +90,7 @@ Friend Class AU2x8117
   Try
    Dim readyState As Client.Plugin.Base.AssignedUnit.ReadyState
    readyState = My.Component.Init.CommonTasks(Resources, Paths)
-   If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyPPObject Then
+   If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
     Tracehelp.FinTrace(Me.GetType.ToString, System.Reflection.MethodInfo.GetCurrentMethod().Name)
     Return readyState
    End If
@@ -139,7 +139,7 @@ Friend Class AU2x8117
    My.Component.ApplicationManager.Application.CommandBars.ExecuteMso("FileSave")
    Dim readyState As Client.Plugin.Base.AssignedUnit.ReadyState
    readyState = My.Component.InitComplete.FinalTasks(Resources, Paths)
-   If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyPPObject Then
+   If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
     Tracehelp.FinTrace(Me.GetType.ToString, System.Reflection.MethodInfo.GetCurrentMethod().Name)
     Return readyState
    End If
@@ -164,7 +164,7 @@ Friend Class AU2x8117
   Try
    Dim readyState As Client.Plugin.Base.AssignedUnit.ReadyState
    readyState = My.Component.PreTest.CommonTasks(Resources)
-   If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyPPObject Then
+   If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
     Tracehelp.FinTrace(Me.GetType.ToString, System.Reflection.MethodInfo.GetCurrentMethod().Name)
     Return readyState
    End If
@@ -172,29 +172,29 @@ Friend Class AU2x8117
    ' reopened it since Init.
    My.Component.ApplicationManager.Activate(False)
    readyState = My.Component.PreTest.GetPresentation(Resources, Paths, presentation, CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
-   If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyPPObject Then
+   If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
     Tracehelp.FinTrace(Me.GetType.ToString, System.Reflection.MethodInfo.GetCurrentMethod().Name)
     Return readyState
    End If
    ' The later checks need this presentation to be the active one. TagOk and SlidesOk run only
    ' after it has been found and confirmed active.
    readyState = My.Component.PreTest.IsPresentationActive(Resources, presentation)
-   If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyPPObject Then
+   If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
     Tracehelp.FinTrace(Me.GetType.ToString, System.Reflection.MethodInfo.GetCurrentMethod().Name)
     Return readyState
    End If
    readyState = My.Component.PreTest.TagOk(Resources, presentation)
-   If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyPPObject Then
+   If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
     Tracehelp.FinTrace(Me.GetType.ToString, System.Reflection.MethodInfo.GetCurrentMethod().Name)
     Return readyState
    End If
    readyState = My.Component.PreTest.SlidesOk(Resources, presentation, 5)
-   If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyPPObject Then
+   If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
     Tracehelp.FinTrace(Me.GetType.ToString, System.Reflection.MethodInfo.GetCurrentMethod().Name)
     Return readyState
    End If
    readyState = My.Component.PreTest.FinalTasks(Resources)
-   If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyPPObject Then
+   If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
     Tracehelp.FinTrace(Me.GetType.ToString, System.Reflection.MethodInfo.GetCurrentMethod().Name)
     Return readyState
    End If
@@ -229,13 +229,13 @@ Friend Class AU2x8117
     Tracehelp.FinTrace(Me.GetType.ToString, System.Reflection.MethodInfo.GetCurrentMethod().Name, "Html_Response_SRF")
     ' A graded failure is still a normal outcome. It returns ReadyPPObject with score 0, and only
     ' exceptions stop the flow.
-    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyPPObject)
+    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
    End If
    If SlideShowOK() Is Nothing Then
     result.Score = 0
     result.Message = CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_C")
     Tracehelp.FinTrace(Me.GetType.ToString, System.Reflection.MethodInfo.GetCurrentMethod().Name, "Html_Response_C")
-    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyPPObject)
+    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
    End If
    ' CurrentShowPosition is the 1-based place of the current slide in the running show, so 3
    ' means the learner is on the third slide. SlideShowOK is called again here and scans the
@@ -244,7 +244,7 @@ Friend Class AU2x8117
     result.Score = 0
     result.Message = CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_B")
     Tracehelp.FinTrace(Me.GetType.ToString, System.Reflection.MethodInfo.GetCurrentMethod().Name, "Html_Response_B")
-    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyPPObject)
+    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
    End If
    result.Score = 100
    result.Message = Resources.HtmlWellDone
@@ -259,7 +259,7 @@ Friend Class AU2x8117
    Throw e
   End Try
   Tracehelp.FinTrace(Me.GetType.ToString, System.Reflection.MethodInfo.GetCurrentMethod().Name, "Ok")
-  Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyPPObject)
+  Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
  End Function
 #End Region
 
@@ -269,13 +269,13 @@ Friend Class AU2x8117
   Try
    Dim readyState As Client.Plugin.Base.AssignedUnit.ReadyState
    readyState = My.Component.TestComplete.CommonTasks(Resources)
-   If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyPPObject Then
+   If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
     ' Only ReadySameWindow leads to closing the files in the folders. Any other non-ready state
     ' skips that step and just restores the application settings and returns. Presentation
     ' settings are not restored on this path.
-    If readyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadySameWindow Then
+    If readyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
      readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-     If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyPPObject Then
+     If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
       Tracehelp.FinTrace(Me.GetType.ToString, System.Reflection.MethodInfo.GetCurrentMethod().Name)
       Return readyState
      End If
@@ -289,20 +289,20 @@ Friend Class AU2x8117
    My.Component.TestComplete.RestoreParamPresentation(userParameters)
    My.Component.TestComplete.CloseWorkingFile(Resources, 1)
    readyState = My.Component.TestComplete.CloseOtherFiles(Resources)
-   If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyPPObject Then
+   If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
     Tracehelp.FinTrace(Me.GetType.ToString, System.Reflection.MethodInfo.GetCurrentMethod().Name)
     Return readyState
    End If
    My.Component.TestComplete.RestoreParamApplication(userParameters)
    readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-   If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyPPObject Then
+   If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
     Tracehelp.FinTrace(Me.GetType.ToString, System.Reflection.MethodInfo.GetCurrentMethod().Name)
     Return readyState
    End If
    ' This comes after every file close and after the application settings are restored.
    My.Component.TestComplete.QuitAppForHiddenPresentation()
    readyState = My.Component.TestComplete.FinalTasks(Resources, Paths)
-   If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyPPObject Then
+   If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
     Tracehelp.FinTrace(Me.GetType.ToString, System.Reflection.MethodInfo.GetCurrentMethod().Name)
     Return readyState
    End If

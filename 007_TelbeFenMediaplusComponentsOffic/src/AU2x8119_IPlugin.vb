@@ -24,7 +24,7 @@ Partial Friend Class AU2x8119
 
             'Vérifie la présence de  Powerpoint
             rdytReady = My.Component.PreInit.isApplicationInstalled(Me.Resources)
-            If (rdytReady.ReadyState <> ReadyState.EnuReadyState.NoError) Then
+            If (rdytReady.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 ' Returning early on any state other than NoError skips the base PreInit.
                 Return rdytReady
@@ -32,7 +32,7 @@ Partial Friend Class AU2x8119
 
             'Vérifie les dialog box de powerpoint
             rdytReady = My.Component.PreInit.IsDialogBoxClosed(Me.Resources)
-            If (rdytReady.ReadyState <> ReadyState.EnuReadyState.NoError) Then
+            If (rdytReady.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return rdytReady
             End If
@@ -48,7 +48,7 @@ Partial Friend Class AU2x8119
 
             'Tâches Terminales
             rdytReady = My.Component.PreInit.FinalTasks(Resources)
-            If (rdytReady.ReadyState <> ReadyState.EnuReadyState.NoError) Then
+            If (rdytReady.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return rdytReady
             End If
@@ -109,7 +109,7 @@ Partial Friend Class AU2x8119
 
             'Tâches propres a l'insert
             rdytReady = My.Component.Init.CommonTasks(Resources, Paths)
-            If (rdytReady.ReadyState <> ReadyState.EnuReadyState.NoError) Then
+            If (rdytReady.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "Init")
                 Return rdytReady
             End If
@@ -213,7 +213,7 @@ Partial Friend Class AU2x8119
             'Tâches terminales
             Dim rdytReady As ReadyState
             rdytReady = My.Component.InitComplete.FinalTasks(Resources, Paths)
-            If (rdytReady.ReadyState <> ReadyState.EnuReadyState.NoError) Then
+            If (rdytReady.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "InitComplete")
                 Return rdytReady
             End If
@@ -267,7 +267,7 @@ Partial Friend Class AU2x8119
 
             'Tâches communes au preinit et au pretest
             rdytReady = My.Component.PreTest.CommonTasks(Resources)
-            If (rdytReady.ReadyState <> ReadyState.EnuReadyState.NoError) Then
+            If (rdytReady.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return rdytReady
             End If
@@ -277,34 +277,34 @@ Partial Friend Class AU2x8119
 
             'Recupere l'objet Presentation
             rdytReady = My.Component.PreTest.GetPresentation(Resources, Paths, Me.presentation, Resources.GetStringValue("File_DestinationName_1"))
-            If (rdytReady.ReadyState <> ReadyState.EnuReadyState.NoError) Then
+            If (rdytReady.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return rdytReady
             End If
 
             'Test que Powerpoint et une presentation sont active
             rdytReady = My.Component.PreTest.IsPresentationActive(Resources, Me.presentation)
-            If (rdytReady.ReadyState <> ReadyState.EnuReadyState.NoError) Then
+            If (rdytReady.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return rdytReady
             End If
 
             ' A failed check at any step returns its state, which skips the base PreTest.
             rdytReady = My.Component.PreTest.TagOk(Resources, Me.presentation)
-            If (rdytReady.ReadyState <> ReadyState.EnuReadyState.NoError) Then
+            If (rdytReady.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return rdytReady
             End If
 
             'Vérifie que les slides existent et sont bien nommées
             rdytReady = My.Component.PreTest.SlidesOk(Resources, Me.presentation, 5)
-            If (rdytReady.ReadyState <> ReadyState.EnuReadyState.NoError) Then
+            If (rdytReady.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 Return rdytReady
             End If
 
             'Tâches terminales
             rdytReady = My.Component.PreTest.FinalTasks(Resources)
-            If (rdytReady.ReadyState <> ReadyState.EnuReadyState.NoError) Then
+            If (rdytReady.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return rdytReady
             End If
@@ -372,19 +372,19 @@ Partial Friend Class AU2x8119
             If (dwnView Is Nothing) Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_SRF")
-                Return New ReadyState(ReadyState.EnuReadyState.NoError)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             Else
                 ' For a preview window the print options are read from its view. This assumes
                 ' CheckPreviewMode only returns windows whose view type is print preview.
                 If dwnView.View.PrintOptions.RangeType <> Microsoft.Office.Interop.PowerPoint.PpPrintRangeType.ppPrintAll Then
                     result.Score = 0
                     result.Message = Resources.GetStringValue("Html_Response_B")
-                    Return New ReadyState(ReadyState.EnuReadyState.NoError)
+                    Return New ReadyState(ReadyState.EnuReadyState.Ok)
                 Else
                     If dwnView.View.PrintOptions.OutputType <> Microsoft.Office.Interop.PowerPoint.PpPrintOutputType.ppPrintOutputTwoSlideHandouts Then
                         result.Score = 0
                         result.Message = Resources.GetStringValue("Html_Response_C")
-                        Return New ReadyState(ReadyState.EnuReadyState.NoError)
+                        Return New ReadyState(ReadyState.EnuReadyState.Ok)
                     Else
                         ' Only this path reaches the final trace marked "Ok". The scoring branches
                         ' above return before it.
@@ -426,7 +426,7 @@ Partial Friend Class AU2x8119
         'Trace de la fin de fonction
         Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Ok")
 
-        Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.NoError)
+        Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.Ok)
 
     End Function
 #End Region
@@ -446,15 +446,15 @@ Partial Friend Class AU2x8119
         Try
             'Tâches propres à la fermeture. Si la fermeture c'est mal passée sur un teste récent on retourne nothingReady
             rdytReady = My.Component.TestComplete.CommonTasks(Resources)
-            If (rdytReady.ReadyState <> ReadyState.EnuReadyState.NoError) Then
+            If (rdytReady.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 'Si c'est un nothingready, test si un fichier du Powerpoint n'est pas toujours ouvert, 
                 'ce contrôle comble un bug de powerpoint dans se cas
-                If (rdytReady.ReadyState = ReadyState.EnuReadyState.NothingReady) Then
+                If (rdytReady.ReadyState = ReadyState.EnuReadyState.Ko) Then
                     Dim rdystResult As ReadyState
 
                     'Ferme tous les fichiers de Powerpoint Ouvert
                     rdystResult = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Resources), Me.Paths.TemplateFolder(Resources), Resources)
-                    If (rdystResult.ReadyState <> ReadyState.EnuReadyState.NoError) Then
+                    If (rdystResult.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                         Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                         Return rdystResult
                     End If
@@ -478,7 +478,7 @@ Partial Friend Class AU2x8119
             My.Component.TestComplete.CloseWorkingFile(Resources, 1)
             'Ferme les fichier ouvert hors du automatisme (et quand ils sont créé en cours de test)
             rdytReady = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If (rdytReady.ReadyState <> ReadyState.EnuReadyState.NoError) Then
+            If (rdytReady.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return rdytReady
             End If
@@ -488,7 +488,7 @@ Partial Friend Class AU2x8119
 
             'Ferme tous les fichiers de Powerpoint
             rdytReady = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Resources), Me.Paths.TemplateFolder(Resources), Resources)
-            If (rdytReady.ReadyState <> ReadyState.EnuReadyState.NoError) Then
+            If (rdytReady.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return rdytReady
             End If
@@ -498,7 +498,7 @@ Partial Friend Class AU2x8119
 
             'Tâches terminales
             rdytReady = My.Component.TestComplete.FinalTasks(Resources, Paths)
-            If (rdytReady.ReadyState <> ReadyState.EnuReadyState.NoError) Then
+            If (rdytReady.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return rdytReady
             End If

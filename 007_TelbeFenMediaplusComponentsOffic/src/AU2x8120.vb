@@ -66,14 +66,14 @@ Friend Class AU2x8120
             ready = My.Component.PreInit.isApplicationInstalled(Resources)
             ' Every early return calls FinTrace first, so each DebutTrace stays paired with one
             ' FinTrace.
-            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return ready
             End If
 
             'verifier qu'aucune boite de dial n'est ouverte sinon on la ferme apres sauvegarde
             ready = My.Component.PreInit.IsDialogBoxClosed(Resources)
-            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return ready
             End If
@@ -85,7 +85,7 @@ Friend Class AU2x8120
             userParameters = My.Component.PreInit.SaveParamApplication(Resources)
 
             ready = My.Component.PreInit.FinalTasks(Resources)
-            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return ready
             End If
@@ -119,7 +119,7 @@ Friend Class AU2x8120
             Dim ready As AssignedUnit.ReadyState
             'Tache Commune (ouverture,...)
             ready = My.Component.Init.CommonTasks(Resources, Paths)
-            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "Init")
                 Return ready
             End If
@@ -127,7 +127,7 @@ Friend Class AU2x8120
             Dim folderInfos As New Client.Plugin.Base.Component.FolderInfos()
 
             folderInfos.SourceFolder = Paths.SourceFilePath   'on sauvegarde le dossier source
-            folderInfos.DestinationFolder = Paths.Item(Resources)  'on sauvegarde le dossier de destination
+            folderInfos.DestinationFolder = Paths.WorkingFolder(Resources)  'on sauvegarde le dossier de destination
 
             'on met powerpoint au premier plan 
             My.Component.ApplicationManager.Application.Activate()
@@ -140,7 +140,7 @@ Friend Class AU2x8120
             'save des parametres utilisateur
             My.Component.Init.SaveParamPresentation(userParameters)
             ready = My.Component.Init.FinalTasks(Resources, Paths, userParameters)
-            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "Init")
                 Return ready
             End If
@@ -194,7 +194,7 @@ Friend Class AU2x8120
 
             Dim ready As AssignedUnit.ReadyState
             ready = My.Component.InitComplete.FinalTasks(Resources, Paths)
-            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return ready
             End If
@@ -227,13 +227,13 @@ Friend Class AU2x8120
 
             'Tache commune de PreTest
             ready = My.Component.PreTest.CommonTasks(Resources)
-            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ready
             End If
 
             ready = My.Component.PreTest.FinalTasks(Resources)
-            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ready
             End If
@@ -270,7 +270,7 @@ Friend Class AU2x8120
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_SRF")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'on cherche si on a sauvegardé le document
@@ -278,7 +278,7 @@ Friend Class AU2x8120
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_B")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' A presentation created at or before dateInit counts as pre-existing. Because the
@@ -287,7 +287,7 @@ Friend Class AU2x8120
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_B")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'on teste le theme
@@ -304,7 +304,7 @@ Friend Class AU2x8120
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_C")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             result.Score = 100
@@ -324,7 +324,7 @@ Friend Class AU2x8120
 
         Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
 
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     ''' <summary>
@@ -339,13 +339,13 @@ Friend Class AU2x8120
             Dim ready As AssignedUnit.ReadyState
             'Tache Commune de TestComplete
             ready = My.Component.TestComplete.CommonTasks(Resources)
-            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only on TestFailed are the files in the JALRALOR folders closed. Every non-Ready
                 ' state then restores the application settings, but not the presentation settings.
-                If ready.ReadyState = AssignedUnit.ReadyState.EnuReadyState.TestFailed Then
+                If ready.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     'on ferme tous les fichiers des dossiers JALRALOR
-                    Dim ready2 = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.Item(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If ready2.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                    Dim ready2 = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
+                    If ready2.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return ready2
                     End If
@@ -360,11 +360,11 @@ Friend Class AU2x8120
             My.Component.TestComplete.RestoreParamPresentation(userParameters)
 
             'on ferme les fichiers créés au cours du test
-            My.Component.TestComplete.CloseNewFilesCreated(listPresentations, Paths.Item(Resources))
+            My.Component.TestComplete.CloseNewFilesCreated(listPresentations, Paths.WorkingFolder(Resources))
 
             ready = My.Component.TestComplete.CloseOtherFiles(Resources)
             ' Returning here skips RestoreParamApplication and the later closing steps.
-            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return ready
             End If
@@ -373,8 +373,8 @@ Friend Class AU2x8120
             My.Component.TestComplete.RestoreParamApplication(userParameters)
 
             'on ferme tous les fichiers des dossiers JALRALOR
-            ready = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.Item(Resources), Paths.TemplateFolder(Resources), Resources)
-            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            ready = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
+            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return ready
             End If
@@ -383,7 +383,7 @@ Friend Class AU2x8120
             My.Component.TestComplete.QuitAppForHiddenPresentation()
 
             ready = My.Component.TestComplete.FinalTasks(Resources, Paths)
-            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return ready
             End If

@@ -50,7 +50,7 @@ Friend Class AU2x8121
     ''' </history>
     Public Overrides Function PreInit() As AssignedUnit.ReadyState
         ' Every exit path calls FinTrace, so each DebutTrace has a matching end trace.
-        DebutTrace(Me.GetType.ToString, "PreInit")
+        Tracehelp.DebutTrace(Me.GetType.ToString, "PreInit")
 
         Try
             Dim state As AssignedUnit.ReadyState
@@ -59,15 +59,15 @@ Friend Class AU2x8121
             state = PreInit_c.isApplicationInstalled(Resources)
             ' On these early returns, SaveParamApplication has not run yet, so userParameters
             ' stays Nothing.
-            If state.ReadyState <> ReadyState.EnuReadyState.OK Then
-                FinTrace(Me.GetType.ToString, "PreInit")
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return state
             End If
 
             'Test qu'il n'y a pas de dialogue en cours
             state = PreInit_c.IsDialogBoxClosed(Resources)
-            If state.ReadyState <> ReadyState.EnuReadyState.OK Then
-                FinTrace(Me.GetType.ToString, "PreInit")
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return state
             End If
 
@@ -79,13 +79,13 @@ Friend Class AU2x8121
 
             'Tâches finales
             state = PreInit_c.FinalTasks(Resources)
-            If state.ReadyState <> ReadyState.EnuReadyState.OK Then
-                FinTrace(Me.GetType.ToString, "PreInit")
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return state
             End If
 
         Catch exc As WindowsApplicationException
-            FinTrace(Me.GetType.ToString, "PreInit")
+            Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
             Throw
 
         Catch exc As Exception
@@ -96,11 +96,11 @@ Friend Class AU2x8121
             exept.ErrorNumber = enuExceptionNumber.AU2x8121_preinit_error
             Trace.TraceError("Error : " & exept.ToString)
 
-            FinTrace(Me.GetType.ToString, "PreInit")
+            Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
             Throw exept
         End Try
 
-        FinTrace(Me.GetType.ToString, "PreInit")
+        Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
         ' The base PreInit is reached only when every check returned OK.
         Return MyBase.PreInit()
     End Function
@@ -115,13 +115,13 @@ Friend Class AU2x8121
     ''' [] 03/10/2007 Création
     ''' </history>
     Public Overrides Function Init() As AssignedUnit.ReadyState
-        DebutTrace(Me.GetType.ToString, "Init")
+        Tracehelp.DebutTrace(Me.GetType.ToString, "Init")
         Dim state As AssignedUnit.ReadyState
         Try
             'Tâches communes
             state = Init_c.CommonTasks(Resources, Paths)
-            If state.ReadyState <> ReadyState.EnuReadyState.OK Then
-                FinTrace(Me.GetType.ToString, "Init")
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                Tracehelp.FinTrace(Me.GetType.ToString, "Init")
                 Return state
             End If
 
@@ -150,7 +150,7 @@ Friend Class AU2x8121
             Init_c.FinalTasks(Resources, Paths, userParameters)
 
         Catch exc As WindowsApplicationException
-            FinTrace(Me.GetType.ToString, "Init")
+            Tracehelp.FinTrace(Me.GetType.ToString, "Init")
             Throw
 
         Catch exc As Exception
@@ -158,14 +158,14 @@ Friend Class AU2x8121
             exept.ErrorNumber = enuExceptionNumber.AU2x8121_init_error
             Trace.TraceError("Error : " & exept.ToString)
 
-            FinTrace(Me.GetType.ToString, "Init")
+            Tracehelp.FinTrace(Me.GetType.ToString, "Init")
             Throw exept
 
         Finally
 
         End Try
 
-        FinTrace(Me.GetType.ToString, "Init")
+        Tracehelp.FinTrace(Me.GetType.ToString, "Init")
         Return MyBase.Init
     End Function
 
@@ -183,7 +183,7 @@ Friend Class AU2x8121
         Dim customLayout As PPT.CustomLayout
         Dim state As AssignedUnit.ReadyState
         Dim filename As String = ""
-        DebutTrace(Me.GetType.ToString, "InitComplete")
+        Tracehelp.DebutTrace(Me.GetType.ToString, "InitComplete")
         Try
 
             ' The name kept here is used later by IsPresentationActive to find the learner's
@@ -213,13 +213,13 @@ Friend Class AU2x8121
             InitComplete_c.testSave = False
             'Tâches finales
             state = InitComplete_c.FinalTasks(Resources, Paths)
-            If state.ReadyState <> ReadyState.EnuReadyState.OK Then
-                FinTrace(Me.GetType.ToString, "InitComplete")
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return state
             End If
 
         Catch exc As WindowsApplicationException
-            FinTrace(Me.GetType.ToString, "InitComplete")
+            Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
             Throw
 
         Catch exc As Exception
@@ -227,14 +227,14 @@ Friend Class AU2x8121
             exept.ErrorNumber = enuExceptionNumber.AU2x8121_initcomplete_error
             Trace.TraceError("Error : " & exept.ToString)
 
-            FinTrace(Me.GetType.ToString, "InitComplete")
+            Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
             Throw exept
 
         Finally
             customLayout = Nothing
         End Try
 
-        FinTrace(Me.GetType.ToString, "InitComplete")
+        Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
         Return MyBase.InitComplete
     End Function
 
@@ -249,14 +249,14 @@ Friend Class AU2x8121
     ''' </history>
     Public Overrides Function PreTest() As AssignedUnit.ReadyState
 
-        DebutTrace(Me.GetType.ToString, "PreTest")
+        Tracehelp.DebutTrace(Me.GetType.ToString, "PreTest")
         Try
             Dim state As AssignedUnit.ReadyState
 
             'Pas de présentation ouverte ou de modale
             state = PreTest_c.CommonTasks(Resources)
-            If state.ReadyState <> ReadyState.EnuReadyState.OK Then
-                FinTrace(Me.GetType.ToString, "PreTest")
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
@@ -266,27 +266,27 @@ Friend Class AU2x8121
 
             'Présentation active
             state = IsPresentationActive(presentation)
-            If state.ReadyState <> ReadyState.EnuReadyState.OK Then
-                FinTrace(Me.GetType.ToString, "PreTest")
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
             'Vérification des diapositives de la présentation
             state = PreTest_c.SlidesOk(Resources, presentation, 1)
-            If state.ReadyState <> ReadyState.EnuReadyState.OK Then
-                FinTrace(Me.GetType.ToString, "PreTest")
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
             'Tâches finales
             state = PreTest_c.FinalTasks(Resources)
-            If state.ReadyState <> ReadyState.EnuReadyState.OK Then
-                FinTrace(Me.GetType.ToString, "PreTest")
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
         Catch exc As WindowsApplicationException
-            FinTrace(Me.GetType.ToString, "PreTest")
+            Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw
 
         Catch exc As Exception
@@ -294,11 +294,11 @@ Friend Class AU2x8121
             exept.ErrorNumber = enuExceptionNumber.AU2x8121_pretest_error
             Trace.TraceError("Error : " & exept.ToString)
 
-            FinTrace(Me.GetType.ToString, "PreTest")
+            Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw exept
         End Try
 
-        FinTrace(Me.GetType.ToString, "PreTest")
+        Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return MyBase.PreTest
     End Function
 
@@ -315,7 +315,7 @@ Friend Class AU2x8121
     ''' </history>
     Public Overrides Function Test(ByRef result As Client.Plugin.Interfaces.AssignedUnit.Result) As AssignedUnit.ReadyState
 
-        DebutTrace(Me.GetType.ToString, "Test")
+        Tracehelp.DebutTrace(Me.GetType.ToString, "Test")
         ' result is assigned before the Try, so the caller gets a Result object even when an
         ' exception is thrown.
         result = New Result()
@@ -326,14 +326,14 @@ Friend Class AU2x8121
             If presentation.TemplateName <> Resources.GetStringValue("Var_ThemeName") Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_SRF")
-                FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New AssignedUnit.ReadyState(ReadyState.EnuReadyState.OK)
+                Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             result.Score = 100
             result.Message = Resources.HtmlWellDone
         Catch exc As WindowsApplicationException
-            FinTrace(Me.GetType.ToString, "Test")
+            Tracehelp.FinTrace(Me.GetType.ToString, "Test")
             Throw
 
         Catch exc As Exception
@@ -341,11 +341,11 @@ Friend Class AU2x8121
             exept.ErrorNumber = enuExceptionNumber.AU2x8121_test_error
             Trace.TraceError("Error : " & exept.ToString)
 
-            FinTrace(Me.GetType.ToString, "Test")
+            Tracehelp.FinTrace(Me.GetType.ToString, "Test")
             Throw exept
         End Try
-        FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New AssignedUnit.ReadyState(ReadyState.EnuReadyState.OK)
+        Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     ''' <summary>
@@ -358,26 +358,26 @@ Friend Class AU2x8121
     ''' [] 03/10/2007 Création
     ''' </history>
     Public Overrides Function TestComplete() As AssignedUnit.ReadyState
-        DebutTrace(Me.GetType.ToString, "TestComplete")
+        Tracehelp.DebutTrace(Me.GetType.ToString, "TestComplete")
         Dim state As AssignedUnit.ReadyState
         Try
             'Tâches communes
             state = TestComplete_c.CommonTasks(Resources)
-            If state.ReadyState <> ReadyState.EnuReadyState.OK Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Files are closed only for the two cancel states. Application settings are
                 ' restored for every non-OK state, but presentation settings are not restored
                 ' on this path.
-                If state.ReadyState = ReadyState.EnuReadyState.CancelWithoutComment OrElse state.ReadyState = ReadyState.EnuReadyState.CancelWithComment Then
+                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain OrElse state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.CancelWithComment Then
                     Dim res As AssignedUnit.ReadyState = TestComplete_c.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If res.ReadyState <> ReadyState.EnuReadyState.OK Then
-                        FinTrace(Me.GetType.ToString, "TestComplete")
+                    If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return res
                     End If
                 End If
 
                 TestComplete_c.RestoreParamApplication(userParameters)
 
-                FinTrace(Me.GetType.ToString, "TestComplete")
+                Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return state
             End If
             'On ferme la présentation ouverte
@@ -389,8 +389,8 @@ Friend Class AU2x8121
             state = TestComplete_c.CloseOtherFiles(Resources)
             ' If CloseOtherFiles does not return OK, the method returns before application
             ' settings are restored.
-            If state.ReadyState <> ReadyState.EnuReadyState.OK Then
-                FinTrace(Me.GetType.ToString, "TestComplete")
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return state
             End If
 
@@ -399,8 +399,8 @@ Friend Class AU2x8121
 
             'quitte l'appli powerpoint si seul une appli masquée de powerpoint reste (utile si désaffectation juste après l'exercice pouvant être proposé à l'utilisateur suivant)
             state = TestComplete_c.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-            If state.ReadyState <> ReadyState.EnuReadyState.OK Then
-                FinTrace(Me.GetType.ToString, "TestComplete")
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return state
             End If
 
@@ -410,13 +410,13 @@ Friend Class AU2x8121
 
             'Tâches finales
             state = TestComplete_c.FinalTasks(Resources, Paths)
-            If state.ReadyState <> ReadyState.EnuReadyState.OK Then
-                FinTrace(Me.GetType.ToString, "TestComplete")
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return state
             End If
 
         Catch exc As WindowsApplicationException
-            FinTrace(Me.GetType.ToString, "TestComplete")
+            Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw
 
         Catch exc As Exception
@@ -424,7 +424,7 @@ Friend Class AU2x8121
             exept.ErrorNumber = enuExceptionNumber.AU2x8121_testcomplete_error
             Trace.TraceError("Error : " & exept.ToString)
 
-            FinTrace(Me.GetType.ToString, "TestComplete")
+            Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw exept
 
         Finally
@@ -434,7 +434,7 @@ Friend Class AU2x8121
             listPresentations = Nothing
         End Try
 
-        FinTrace(Me.GetType.ToString, "TestComplete")
+        Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete
     End Function
 
@@ -445,7 +445,7 @@ Friend Class AU2x8121
         Dim open As Boolean = False
         Dim active As Boolean = False
 
-        DebutTrace(Me.GetType.ToString, "IsPresentationActive")
+        Tracehelp.DebutTrace(Me.GetType.ToString, "IsPresentationActive")
         Try
             ' PowerPoint collections are 1-based, so the loop runs from 1 to Count.
             For i = 1 To ApplicationManager.Application.Presentations.Count
@@ -482,18 +482,18 @@ Friend Class AU2x8121
                 End With
 
                 If Not open Then
-                    FinTrace(Me.GetType.ToString, "IsPresentationActive", "General_Message_C")
-                    Return New AssignedUnit.ReadyState(ReadyState.EnuReadyState.CancelWithoutComment, MessageBoxContent)
+                    Tracehelp.FinTrace(Me.GetType.ToString, "IsPresentationActive", "General_Message_C")
+                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, MessageBoxContent)
                 Else
-                    FinTrace(Me.GetType.ToString, "IsPresentationActive", "General_Message_A")
-                    Return New AssignedUnit.ReadyState(ReadyState.EnuReadyState.CancelWithComment, MessageBoxContent)
+                    Tracehelp.FinTrace(Me.GetType.ToString, "IsPresentationActive", "General_Message_A")
+                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.CancelWithComment, MessageBoxContent)
                 End If
             End If
 
-            FinTrace(Me.GetType.ToString, "IsPresentationActive", "Ok")
-            Return New AssignedUnit.ReadyState(ReadyState.EnuReadyState.OK)
+            Tracehelp.FinTrace(Me.GetType.ToString, "IsPresentationActive", "Ok")
+            Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
         Catch exc As WindowsApplicationException
-            FinTrace(Me.GetType.ToString, "IsPresentationActive")
+            Tracehelp.FinTrace(Me.GetType.ToString, "IsPresentationActive")
             Throw
 
         Catch exc As Exception
@@ -501,7 +501,7 @@ Friend Class AU2x8121
             exept.ErrorNumber = enuExceptionNumber.AU2x8121_ispresentationactive_error
             Trace.TraceError("Error : " & exept.ToString)
 
-            FinTrace(Me.GetType.ToString, "IsPresentationActive")
+            Tracehelp.FinTrace(Me.GetType.ToString, "IsPresentationActive")
             Throw exept
         End Try
 

@@ -159,7 +159,7 @@ Class AU2x8201
 
             ' Open file 'powerpoint slides.pptx'.
             'Copy of source file before opening.
-            Dim CopyFolder As New FolderInfos With {.SourceFolder = Paths.SourceFilePath, .DestinationFolder = Paths.Item(Resources)}
+            Dim CopyFolder As New FolderInfos With {.SourceFolder = Paths.SourceFilePath, .DestinationFolder = Paths.WorkingFolder(Resources)}
             fileTolink = New FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
             CopyFolder.FileInfosList.Add(fileTolink)
             ' The learner always works on a fresh copy in the destination folder, never on the
@@ -595,7 +595,7 @@ Class AU2x8201
                     ' Only a Ko result closes all files in the working folders here. Any other
                     ' non-Ok state skips the closing, restores the application settings and
                     ' returns.
-                    Dim closeReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.Item(Resources), Paths.TemplateFolder(Resources), Resources)
+                    Dim closeReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
                     If closeReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return closeReadyState
@@ -635,7 +635,7 @@ Class AU2x8201
                 ' *******************************************************************************
                 My.Component.TestComplete.RestoreParamApplication(userParameters)
 
-                readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.Item(Resources), Paths.TemplateFolder(Resources), Resources)
+                readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
                 If readyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                     Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                     Return readyState

@@ -32,7 +32,7 @@ Friend Class AU2x8202
     ''' Filled during PreTest by IsSlideMasterOK, read by CheckLayout, and set back to Nothing in
     ''' TestComplete.
     ''' </summary>
-    Private customLayout As PowerPoint.CustomLayout = Nothing
+    Private customLayout As Microsoft.Office.Interop.PowerPoint.CustomLayout = Nothing
     ''' <summary>
     ''' Filled by TagShapeOk in PreTest. Its ShapeIndex selects the shape that Test reads on slide
     ''' 3.
@@ -49,7 +49,7 @@ Friend Class AU2x8202
     ''' <summary>
     ''' Opened in Init and used by every later phase. TestComplete releases it.
     ''' </summary>
-    Private presentation As PowerPoint.Presentation = Nothing
+    Private presentation As Microsoft.Office.Interop.PowerPoint.Presentation = Nothing
     '----------------------------------------------------------------------------------------------
     Public Overrides ReadOnly Property Guid As System.Guid
         Get
@@ -181,7 +181,7 @@ End Property
             ' 2. Copie du fichier de travail
             '------------------------------------------------------------------------------------------
             Dim folderInfos As New FolderInfos With {.SourceFolder = Me.Paths.SourceFilePath, _
-                                                     .DestinationFolder = Me.Paths.WorkingFilePath(Me.Resources)}
+                                                     .DestinationFolder = Me.Paths.WorkingFolder(Me.Resources)}
 
             ' The source and destination names come from resources. openFile below and
             ' GetPresentation in PreTest look up the same "File_DestinationName_1" key, so the
@@ -199,7 +199,7 @@ End Property
             ' The window is only maximized when a presentation came back. Later phases use
             ' Me.presentation, which is Nothing if the open returned nothing.
             If Me.presentation IsNot Nothing Then
-                My.Component.ApplicationManager.Application.ActiveWindow.WindowState = PowerPoint.PpWindowState.ppWindowMaximized
+                My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Microsoft.Office.Interop.PowerPoint.PpWindowState.ppWindowMaximized
             End If
 
             '------------------------------------------------------------------------------------------
@@ -252,7 +252,7 @@ End Property
             ' b. Tagging des shapes
             '------------------------------------------------------------------------------------------
 
-            My.Component.InitComplete.ActiveSlide(PowerPoint.PpViewType.ppViewNormal, 3, True)
+            My.Component.InitComplete.ActiveSlide(Microsoft.Office.Interop.PowerPoint.PpViewType.ppViewNormal, 3, True)
 
             ' Slide 3 is the slide the whole unit works on. Test, PreTest and CheckLayout read the
             ' same slide number, so they must change together.
@@ -460,7 +460,7 @@ End Property
     '----------------------------------------------------------------------------------------------
     Public Overrides Function Test(ByRef result As Client.Plugin.Interfaces.AssignedUnit.Result) As AssignedUnit.ReadyState
         Dim fontName As String
-        Dim textRange As PowerPoint.TextRange = Nothing
+        Dim textRange As Microsoft.Office.Interop.PowerPoint.TextRange = Nothing
 
         Tracehelp.DebutTrace(Me.GetType.ToString, NameOf(Test))
 
@@ -574,7 +574,7 @@ End Property
                 '------------------------------------------------------------------------------------------
                 ' Cas où le Test Com. n'a pas fonctionné
                 '------------------------------------------------------------------------------------------
-                If (r1.ReadyState = AssignedUnit.ReadyState.enuReadyState.Failed) Then
+                If (r1.ReadyState = AssignedUnit.ReadyState.enuReadyState.Ko) Then
                     ' s'il on rate la forme de validation on ferme rapidement le document avec les fichier jalralor
                     Dim r As AssignedUnit.ReadyState
                     ' If closing fails, its state is returned instead of r1, and
@@ -672,7 +672,7 @@ End Property
     ''' It never changes the presentation.
     ''' </summary>
     Private Function CheckLayout(ByVal resourceManager As Client.Plugin.Base.V1.ResourceManager,
-                    ByVal presentation As PowerPoint.Presentation, ByVal customLayout As PowerPoint.CustomLayout) As AssignedUnit.ReadyState
+                    ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation, ByVal customLayout As Microsoft.Office.Interop.PowerPoint.CustomLayout) As AssignedUnit.ReadyState
         Dim content As New MessageBoxContent
         Tracehelp.DebutTrace(Me.GetType.ToString, NameOf(CheckLayout))
         Try
@@ -689,7 +689,7 @@ End Property
             ' second shape or of the master body style no longer uses initialFont, the learner
             ' changed the layout or master instead of the word on the slide, and the unit asks to
             ' show the warning and start again.
-            If customLayout.Shapes(2).TextFrame.TextRange.Paragraphs(2).Font.Name <> Me.initialFont Or presentation.SlideMaster.TextStyles(PowerPoint.PpTextStyleType.ppBodyStyle).TextFrame.TextRange.Paragraphs(2).Font.Name <> Me.initialFont Then
+            If customLayout.Shapes(2).TextFrame.TextRange.Paragraphs(2).Font.Name <> Me.initialFont Or presentation.SlideMaster.TextStyles(Microsoft.Office.Interop.PowerPoint.PpTextStyleType.ppBodyStyle).TextFrame.TextRange.Paragraphs(2).Font.Name <> Me.initialFont Then
                 Tracehelp.FinTrace(Me.GetType.ToString, NameOf(CheckLayout), NameOf(AssignedUnit.ReadyState.enuReadyState.ShowDialogAndStartAgain))
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.ShowDialogAndStartAgain, content)
             End If

@@ -38,7 +38,7 @@ Friend Class AU2x8203
   ''' CheckLayout reads Shapes(2) of this layout, so it must be set by then; only IsSlideMasterOK
   ''' receives it beforehand.
   ''' </summary>
-  Private customlayout As PowerPoint.CustomLayout = Nothing
+  Private customlayout As Microsoft.Office.Interop.PowerPoint.CustomLayout = Nothing
 
   ''' <summary>
   ''' Filled by TagShapeOk in PreTest; its ShapeIndex locates the tagged shape on slide 3 for the
@@ -56,7 +56,7 @@ Friend Class AU2x8203
   ''' </summary>
   Private initialText As String
 
-  Private presentation As PowerPoint.Presentation = Nothing
+  Private presentation As Microsoft.Office.Interop.PowerPoint.Presentation = Nothing
 
 #End Region
 
@@ -150,7 +150,7 @@ Friend Class AU2x8203
       presentation = My.Component.Init.openFile("File_DestinationName_1", Me.Resources, Me.Paths)
       ' The window is only maximized when the file actually opened.
       If presentation IsNot Nothing Then
-        My.Component.ApplicationManager.Application.ActiveWindow.WindowState = PowerPoint.PpWindowState.ppWindowMaximized
+        My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Microsoft.Office.Interop.PowerPoint.PpWindowState.ppWindowMaximized
       End If
       My.Component.Init.SaveParamPresentation(userParameters)
 
@@ -183,7 +183,7 @@ Friend Class AU2x8203
       My.Component.InitComplete.CommonTasks(presentation)
 
       ' Slide 3 is shown in normal view because it is the slide the learner must edit.
-      My.Component.InitComplete.ActiveSlide(PowerPoint.PpViewType.ppViewNormal, 3, True)
+      My.Component.InitComplete.ActiveSlide(Microsoft.Office.Interop.PowerPoint.PpViewType.ppViewNormal, 3, True)
 
       ' Tags the shapes of slide 3 so TagShapeOk can find "JALRALOR2" during PreTest.
       My.Component.InitComplete.TagShapes(presentation, 3, False)
@@ -326,7 +326,7 @@ Friend Class AU2x8203
   End Function
 
   Public Overrides Function Test(ByRef result As Client.Plugin.Interfaces.AssignedUnit.Result) As Client.Plugin.Base.AssignedUnit.ReadyState
-    Dim text As PowerPoint.TextRange = Nothing
+    Dim text As Microsoft.Office.Interop.PowerPoint.TextRange = Nothing
     Tracehelp.DebutTrace(Me.GetType.ToString, "Test")
     ' Created before the Try so the caller's reference is set even when the test throws.
     result = New Client.Plugin.Interfaces.AssignedUnit.Result
@@ -392,7 +392,7 @@ Friend Class AU2x8203
       ' files in the working and template folders are closed first, and a failure there is
       ' returned instead.
       If rs.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
-        If rs.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Partial Then
+        If rs.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
           Dim closeState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
           If closeState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
             Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
@@ -460,7 +460,7 @@ Friend Class AU2x8203
   ''' Returns True when the run in slide 3's second shape whose text contains "Wood" has no
   ''' "dirty" attribute, or when no such run exists.
   ''' </summary>
-  Private Function IsTextRewrite(ByVal presentation As PowerPoint.Presentation) As Boolean
+  Private Function IsTextRewrite(ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation) As Boolean
     Dim xmlDoc As System.Xml.XmlDocument = New System.Xml.XmlDocument()
     Dim nsmgr As Xml.XmlNamespaceManager = Nothing
     Dim ps As Xml.XPath.XPathNodeIterator = Nothing
@@ -474,7 +474,7 @@ Friend Class AU2x8203
     Try
       ' SaveCopyAs writes a flat XML copy, so the open presentation keeps its own file and
       ' state.
-      presentation.SaveCopyAs(filePath, PowerPoint.PpSaveAsFileType.ppSaveAsXMLPresentation)
+      presentation.SaveCopyAs(filePath, Microsoft.Office.Interop.PowerPoint.PpSaveAsFileType.ppSaveAsXMLPresentation)
       ' No external resources are resolved while the copy is loaded.
       xmlDoc.XmlResolver = Nothing
       xmlDoc.Load(filePath)
@@ -538,8 +538,8 @@ Friend Class AU2x8203
   End Function
 
   Private Function CheckLayout(ByVal resourceManager As Client.Plugin.Base.V1.ResourceManager, _
-                            ByVal presentation As PowerPoint.Presentation, _
-                            ByVal layoutToCheck As PowerPoint.CustomLayout) As Client.Plugin.Base.AssignedUnit.ReadyState
+                            ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation, _
+                            ByVal layoutToCheck As Microsoft.Office.Interop.PowerPoint.CustomLayout) As Client.Plugin.Base.AssignedUnit.ReadyState
 
     Dim messageUp As Client.Plugin.Base.V1.Forms.MessageBoxContent = New Client.Plugin.Base.V1.Forms.MessageBoxContent
     Tracehelp.DebutTrace(Me.GetType.ToString, "CheckLayout")

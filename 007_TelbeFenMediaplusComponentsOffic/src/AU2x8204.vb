@@ -129,7 +129,7 @@ Class AU2x8204
 			'Working file Copy 1
 			Dim folderInfos As Plugin.Component.FolderInfos = New Plugin.Component.FolderInfos()
 			folderInfos.SourceFolder = CType(Paths.SourceFilePath, String)
-			folderInfos.DestinationFolder = CType(Paths.DestinationFilePath(Me.Resources), String)
+			folderInfos.DestinationFolder = CType(Paths.WorkingFolder(Me.Resources), String)
 
 			fileInfos = New Plugin.Component.FileInfos(CType(Resources, Plugin.V1.ResourceManager).GetStringValue("File_SourceName_1"), CType(Resources, Plugin.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
 			folderInfos.FileInfosList.Add(fileInfos)
@@ -385,8 +385,8 @@ Class AU2x8204
 			' restored.
 			If clsReadyState.ReadyState <> Plugin.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				' If Context is Content, Architecture, Application
-				If clsReadyState.ReadyState = Plugin.AssignedUnit.ReadyState.EnuReadyState.ContextSave Then
-					clsReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.DestinationFilePath(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+				If clsReadyState.ReadyState = Plugin.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+					clsReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
 					If clsReadyState.ReadyState <> Plugin.AssignedUnit.ReadyState.EnuReadyState.Ok Then Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete") : Return clsReadyState
 				End If
 
@@ -411,7 +411,7 @@ Class AU2x8204
 			My.Component.TestComplete.RestoreParamApplication(userParameters)
 
 			' check if there are still opened files in the folder used !!
-			clsReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.DestinationFilePath(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+			clsReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
 			' This sweep runs after application settings are restored, so a failure here still
 			' leaves them restored.
 			If clsReadyState.ReadyState <> Plugin.AssignedUnit.ReadyState.EnuReadyState.Ok Then Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete") : Return clsReadyState

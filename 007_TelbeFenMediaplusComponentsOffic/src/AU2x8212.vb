@@ -72,7 +72,7 @@ Friend Class AU2x8212
         Try
             ' S'assurer que l'application est installée
             Dim result As AssignedUnit.ReadyState = My.Component.PreInit.isApplicationInstalled(Me.Resources)
-            If Not result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return result
             End If
@@ -80,7 +80,7 @@ Friend Class AU2x8212
             'S'assurer que les dialogbox associées à l'application à tester sont bien fermées
 
             result = My.Component.PreInit.IsDialogBoxClosed(Me.Resources)
-            If Not result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return result
             End If
@@ -93,7 +93,7 @@ Friend Class AU2x8212
 
             ' executer les taches de fin
             result = My.Component.PreInit.FinalTasks(Me.Resources)
-            If Not result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return result
             End If
@@ -120,7 +120,7 @@ Friend Class AU2x8212
         Try
             ' Executer les taches communes
             Dim result As AssignedUnit.ReadyState = My.Component.Init.CommonTasks(Me.Resources, Me.Paths)
-            If Not result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "Init")
                 Return result
             End If
@@ -212,7 +212,7 @@ Friend Class AU2x8212
 
             ' executer les taches de fin
             Dim result As AssignedUnit.ReadyState = My.Component.InitComplete.FinalTasks(Me.Resources, Me.Paths)
-            If Not result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return result
             End If
@@ -240,7 +240,7 @@ Friend Class AU2x8212
         Try
             ' Executer les taches communes
             Dim result As AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks(Me.Resources)
-            If Not result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
@@ -250,34 +250,34 @@ Friend Class AU2x8212
 
             '- test d'activité du fichier
             result = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, presentation, Me.Resources.GetStringValue("File_DestinationName_1"))
-            If Not result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
 
             '- active ?
             result = My.Component.PreTest.IsPresentationActive(Me.Resources, presentation)
-            If Not result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
 
             '- test concernant les balises des shapes
             result = My.Component.PreTest.TagOk(Me.Resources, presentation)
-            If Not result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
 
             ' On vérifie si le nombre de diapositives a été changé. Si c'est le cas, on arrête le test
             result = My.Component.PreTest.SlidesOk(Me.Resources, presentation, 5)
-            If Not result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
 
             result = My.Component.PreTest.TagShapeOk(Me.Resources, presentation, 2, "JALRALOR2", shapeStateJALRALOR2, False)
-            If Not result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
@@ -285,7 +285,7 @@ Friend Class AU2x8212
             'Test if the number paragraph still equal to the original number
             result = My.Component.PreTest.IsNumberparagraphOK(Me.Resources, presentation, 2, shapeStateJALRALOR2.ShapeIndex, _
             userParameters.NumberParagraph)
-            If Not result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
@@ -295,7 +295,7 @@ Friend Class AU2x8212
             'Résultat: tous les puces sont supprimées de la diapositive
             result = My.Component.PreTest.IsParagraphEmpty(Me.Resources, presentation, 2, shapeStateJALRALOR2.ShapeIndex, _
             userParameters.NumberParagraph)
-            If Not result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
@@ -303,7 +303,7 @@ Friend Class AU2x8212
             'Test if the number of words less than the original number
             result = My.Component.PreTest.MoreWordsOK(Me.Resources, presentation, 2, shapeStateJALRALOR2.ShapeIndex, _
             Me.Resources.GetStringValue("Var_GroupWord"), CInt(Me.Resources.GetStringValue("Var_NumberWordInGroup")))
-            If Not result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
@@ -311,7 +311,7 @@ Friend Class AU2x8212
 
             ' executer les taches de fin
             result = My.Component.PreTest.FinalTasks(Me.Resources)
-            If Not result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
@@ -344,7 +344,7 @@ Friend Class AU2x8212
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_SRF")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             End If
 
@@ -356,7 +356,7 @@ Friend Class AU2x8212
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_SRF")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Recherche si le texte a été déplacé dans la zone de texte
@@ -368,7 +368,7 @@ Friend Class AU2x8212
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_D")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             '-vérifier si le 4e paragraphe est Lvl 2
@@ -376,7 +376,7 @@ Friend Class AU2x8212
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_B")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             '-vérifier les niveaux des autres paragraphes
@@ -386,7 +386,7 @@ Friend Class AU2x8212
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_C")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'vérifier si le changement du crénage reste
@@ -394,7 +394,7 @@ Friend Class AU2x8212
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_E")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_E")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
 
@@ -416,7 +416,7 @@ Friend Class AU2x8212
             modification = Nothing
         End Try
         Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As AssignedUnit.ReadyState
@@ -427,7 +427,7 @@ Friend Class AU2x8212
             Dim result As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Me.Resources)
             ' On this path only the application settings are restored, so the presentation
             ' settings restored further down are skipped.
-            If Not result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Début de la procédure d'intervention
                 ' Instruction Spécifique JALRALOR
 
@@ -435,12 +435,12 @@ Friend Class AU2x8212
                     ' Only FatalError closes the files in the working and template folders
                     ' before returning, while other states return straight after restoring
                     ' settings.
-                    Case AssignedUnit.ReadyState.EnuReadyState.FatalError
+                    Case AssignedUnit.ReadyState.EnuReadyState.Ko
 
                         'Certaines fenetres bloquantes on été fermées
                         'Fermer les fichiers exécutés (instruction spécifique)
                         Dim closeResult As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-                        If Not closeResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                        If Not closeResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                             Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                             Return closeResult
                         End If
@@ -464,7 +464,7 @@ Friend Class AU2x8212
 
             ' Fermer le fichiers ouverts (instruction spécifique)
             result = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If Not result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return result
             End If
@@ -474,7 +474,7 @@ Friend Class AU2x8212
 
             ' Fermer les Fichiers de l'autres utilisateur
             result = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-            If Not result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return result
             End If
@@ -484,7 +484,7 @@ Friend Class AU2x8212
 
             ' executer les taches de fin
             result = My.Component.TestComplete.FinalTasks(Me.Resources, Me.Paths)
-            If Not result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return result
             End If

@@ -106,7 +106,7 @@ Friend Class AU2x8215
 
             'On vérifie que l'application est installée
             etat = My.Component.PreInit.isApplicationInstalled(Resources)
-            If (etat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyState_Ok) Then
+            If (etat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return etat
@@ -114,7 +114,7 @@ Friend Class AU2x8215
 
             'On vérifie que la boite de dialogue est fermé
             etat = My.Component.PreInit.IsDialogBoxClosed(Resources)
-            If (etat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyState_Ok) Then
+            If (etat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return etat
@@ -130,7 +130,7 @@ Friend Class AU2x8215
             userParameters = My.Component.PreInit.SaveParamApplication(Resources)
 
             etat = My.Component.PreInit.FinalTasks(Resources)
-            If (etat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyState_Ok) Then
+            If (etat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return etat
@@ -185,7 +185,7 @@ Friend Class AU2x8215
 
             ' When the common tasks are not Ok, nothing is copied and no presentation is
             ' created.
-            If (etat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyState_Ok) Then
+            If (etat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 
                 Tracehelp.FinTrace(Me.GetType.ToString(), "Init")
                 Return etat
@@ -281,7 +281,7 @@ Friend Class AU2x8215
 
             'On valide 
             Dim etat As AssignedUnit.ReadyState = My.Component.InitComplete.FinalTasks(Resources, Paths)
-            If (etat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyState_Ok) Then
+            If (etat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 
                 Tracehelp.FinTrace(Me.GetType.ToString(), "InitComplete")
                 Return etat
@@ -328,7 +328,7 @@ Friend Class AU2x8215
 
             'Tache commune
             Dim etat As AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks(Resources)
-            If (etat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyState_Ok) Then
+            If (etat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return etat
@@ -337,7 +337,7 @@ Friend Class AU2x8215
             My.Component.ApplicationManager.Activate(False)
 
             etat = My.Component.PreTest.FinalTasks(Resources)
-            If (etat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyState_Ok) Then
+            If (etat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return etat
@@ -396,7 +396,7 @@ Friend Class AU2x8215
 
                 Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_C")
 
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyState_Ok)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             End If
 
@@ -408,7 +408,7 @@ Friend Class AU2x8215
 
                 Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_A")
 
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyState_Ok)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             End If
 
@@ -420,7 +420,7 @@ Friend Class AU2x8215
 
                 Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_D")
 
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyState_Ok)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             End If
 
@@ -439,7 +439,7 @@ Friend Class AU2x8215
 
                 Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_SRF")
 
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyState_Ok)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             result.Score = 100
@@ -470,7 +470,7 @@ Friend Class AU2x8215
         Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Ok")
 
         ' Évaluation réussie
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyState_Ok)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -491,15 +491,15 @@ Friend Class AU2x8215
 
             'Tache commune
             Dim etat As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Resources)
-            If (etat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyState_Ok) Then
+            If (etat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 
                 ' Only a Fail state closes the files in the work folders. Any other non-Ok
                 ' state skips straight to restoring application settings. If closing fails,
                 ' application settings are not restored before returning.
-                If (etat.ReadyState = AssignedUnit.ReadyState.EnuReadyState.ReadyState_Fail) Then
+                If (etat.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko) Then
 
                     Dim closeState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If (closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyState_Ok) Then
+                    If (closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 
                         Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                         Return closeState
@@ -523,7 +523,7 @@ Friend Class AU2x8215
 
             'S'assurer qu'aucune autre application n'est utilisée par la classe
             etat = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If (etat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyState_Ok) Then
+            If (etat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 
                 Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return etat
@@ -533,7 +533,7 @@ Friend Class AU2x8215
             ' close it. That return comes before application settings are restored and before
             ' the work folders are closed.
             etat = CheckWordDocument()
-            If (etat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyState_Ok) Then
+            If (etat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 
                 Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return etat
@@ -543,7 +543,7 @@ Friend Class AU2x8215
 
             'Fermer tous les fichiers des dossiers de travail
             etat = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-            If (etat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyState_Ok) Then
+            If (etat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 
                 Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return etat
@@ -554,7 +554,7 @@ Friend Class AU2x8215
 
             'On valide 
             etat = My.Component.TestComplete.FinalTasks(Resources, Paths)
-            If (etat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyState_Ok) Then
+            If (etat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 
                 Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return etat
@@ -730,13 +730,13 @@ Friend Class AU2x8215
                 Tracehelp.FinTrace(Me.GetType.ToString(), FUNCTION_NAME, "ShowDialogAndWaitForManualAction")
                 ' The message box content travels inside the returned state. The caller shows
                 ' it and waits for the user to act.
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyState_DevLeaveUserSolveAndDevClickOn, mBox)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction, mBox)
 
             End If
 
             Tracehelp.FinTrace(Me.GetType.ToString(), FUNCTION_NAME, "Ok")
 
-            Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyState_Ok)
+            Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
         Catch excpW As WindowsApplicationException
 

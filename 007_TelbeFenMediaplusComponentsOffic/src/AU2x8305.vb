@@ -81,12 +81,12 @@ Friend Class AU2x8305
             ' Installation is checked before the dialog-box check, so a missing application is
             ' reported first.
             Dim steReadyState As AssignedUnit.ReadyState = My.Component.PreInit.isApplicationInstalled(Me.Resources)
-            If (steReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If (steReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return (steReadyState)
             End If
             steReadyState = My.Component.PreInit.IsDialogBoxClosed(Me.Resources)
-            If (steReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If (steReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return (steReadyState)
             End If
@@ -97,7 +97,7 @@ Friend Class AU2x8305
             ' first.
             userParameters = My.Component.PreInit.SaveParamApplication(Me.Resources)
             steReadyState = My.Component.PreInit.FinalTasks(Me.Resources)
-            If (steReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If (steReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return (steReadyState)
             End If
@@ -134,7 +134,7 @@ Friend Class AU2x8305
         Dim fiiCurrent As TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileInfos
         Try
             Dim steReadyState As AssignedUnit.ReadyState = My.Component.Init.CommonTasks(Me.Resources, Me.Paths)
-            If (steReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If (steReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Init")
                 Return (steReadyState)
             End If
@@ -143,7 +143,7 @@ Friend Class AU2x8305
 
             fisCurrent = New TelbeFen.Mediaplus.Client.Plugin.Base.Component.FolderInfos()
             fisCurrent.SourceFolder = Me.Paths.SourceFilePath
-            fisCurrent.DestinationFolder = Me.Paths.Item(Me.Resources)
+            fisCurrent.DestinationFolder = Me.Paths.WorkingFolder(Me.Resources)
 
             fiiCurrent = New TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileInfos( _
                     Me.Resources.GetStringValue("File_SourceName_1"), _
@@ -212,7 +212,7 @@ Friend Class AU2x8305
 
             ' This runs only after the baselines are taken and the file is saved.
             Dim steReadyState As AssignedUnit.ReadyState = My.Component.InitComplete.FinalTasks(Me.Resources, Me.Paths)
-            If (steReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If (steReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return (steReadyState)
             End If
@@ -248,7 +248,7 @@ Friend Class AU2x8305
             steReadyState = My.Component.PreTest.CommonTasks(Me.Resources)
             ' Each check runs only when every earlier one returned OK. The first non-OK state
             ' is returned, so later checks can assume the earlier conditions hold.
-            If (steReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If (steReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return (steReadyState)
             End If
@@ -256,27 +256,27 @@ Friend Class AU2x8305
             ' open presentation.
             My.Component.ApplicationManager.Activate(False)
             steReadyState = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, presentation, Me.Resources.GetStringValue("File_DestinationName_1"))
-            If (steReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If (steReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return (steReadyState)
             End If
 
             'Vérifier que la présentation apprenant est active
             steReadyState = My.Component.PreTest.IsPresentationActive(Me.Resources, presentation)
-            If (steReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If (steReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return (steReadyState)
             End If
 
             'Test sur le tag du fichier apprenant
             steReadyState = My.Component.PreTest.TagOk(Me.Resources, presentation)
-            If (steReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If (steReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return (steReadyState)
             End If
 
             steReadyState = My.Component.PreTest.SlidesOk(Me.Resources, presentation, 4)
-            If (steReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If (steReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return (steReadyState)
             End If
@@ -289,20 +289,20 @@ Friend Class AU2x8305
             shape = ofcore.MsoAutoShapeType.msoShapeRectangle
             'Test sur le Rectangle qui doit avoir disparu à cause EFFACER MAITRE
             steReadyState = My.Component.PreTest.IsFormDeleted(Me.Resources, presentation, 1, Me.returnShape, shape)
-            If (steReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If (steReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return (steReadyState)
             End If
 
             'Vérification de l'objet (rectangle) à l'interieur du groupe
             steReadyState = My.Component.PreTest.IsFormGrouped(Me.Resources, presentation, 1, Me.returnShape)
-            If (steReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If (steReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return (steReadyState)
             End If
             'Nouveau titre qui doit être ajouté
             steReadyState = My.Component.PreTest.NewShapeInMask(Me.Resources, 1, presentation, 1, shapeDesign, shapeLayout)
-            If (steReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If (steReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return (steReadyState)
             End If
@@ -310,14 +310,14 @@ Friend Class AU2x8305
             ' This receives the same shapeDesign and shapeLayout baselines as NewShapeInMask.
             ' They stay 0 if InitComplete did not run.
             steReadyState = My.Component.PreTest.IsSlideMasterOK(Me.Resources, presentation, shapeDesign, 1, customLayout, shapeLayout, 1)
-            If (steReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If (steReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return (steReadyState)
             End If
 
             ' Fin de la classe
             steReadyState = My.Component.PreTest.FinalTasks(Me.Resources)
-            If (steReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If (steReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return (steReadyState)
             End If
@@ -357,7 +357,7 @@ Friend Class AU2x8305
 
                 ' This early return still reports OK. A score of 0 is a valid outcome, not a
                 ' failure.
-                Return (New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK))
+                Return (New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok))
             End If
 
             result.Score = 100
@@ -375,7 +375,7 @@ Friend Class AU2x8305
 
         Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
 
-        Return (New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK))
+        Return (New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok))
     End Function
 
     '======================================================================================================================================
@@ -384,13 +384,13 @@ Friend Class AU2x8305
 
         Try
             Dim steReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Me.Resources)
-            If (steReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If (steReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 ' When the application is reported as ApplicationKO, files in the working and
                 ' template folders are closed first. A non-OK result from that step is
                 ' returned instead of the original state.
-                If (steReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.ApplicationKO) Then
-                    Dim steReadyState2 As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.Item(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)
-                    If (steReadyState2.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK) Then
+                If (steReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko) Then
+                    Dim steReadyState2 As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)
+                    If (steReadyState2.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                         Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return (steReadyState2)
                     End If
@@ -410,7 +410,7 @@ Friend Class AU2x8305
             My.Component.TestComplete.CloseWorkingFile(Me.Resources, 1)
 
             steReadyState = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If (steReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If (steReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return (steReadyState)
             End If
@@ -420,8 +420,8 @@ Friend Class AU2x8305
             My.Component.TestComplete.RestoreParamApplication(userParameters)
 
             ' A non-OK result here stops before QuitAppForHiddenPresentation and FinalTasks.
-            steReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.Item(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)
-            If (steReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            steReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)
+            If (steReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return (steReadyState)
             End If
@@ -430,7 +430,7 @@ Friend Class AU2x8305
             My.Component.TestComplete.QuitAppForHiddenPresentation()
 
             steReadyState = My.Component.TestComplete.FinalTasks(Me.Resources, Me.Paths)
-            If (steReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If (steReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return (steReadyState)
             End If

@@ -11,7 +11,7 @@ Imports TelbeFen.Mediaplus.Components.Office.V2016.Powerpoint.Component
 Imports TelbeFen.Mediaplus.Components.Office.V2016.Powerpoint.AssignedUnits.Tools
 
 Friend Class AU2x8306
-    Inherits Component.AssignedUnitModel
+    Inherits AssignedUnitModel
 
     ''' <summary>
     ''' There is one error number per phase. It is set on the wrapper exception so callers can
@@ -71,14 +71,14 @@ Friend Class AU2x8306
             result = My.Component.PreInit.isApplicationInstalled(Me.Resources)
             ' Each check returns at the first state that is not Ready. Later steps, including
             ' saving parameters, do not run.
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return result
             End If
 
             ' check if dialog box are closed
             result = My.Component.PreInit.IsDialogBoxClosed(Me.Resources)
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return result
             End If
@@ -91,7 +91,7 @@ Friend Class AU2x8306
 
             ' Tasks common to all units: close other files, delete JALRALOR files in My Documents Folder , ...
             result = My.Component.PreInit.FinalTasks(Me.Resources)
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return result
             End If
@@ -120,7 +120,7 @@ Friend Class AU2x8306
 
             ' Tasks common to all units - Delete filr from jalralor folder - reset apps ...
             result = My.Component.Init.CommonTasks(Me.Resources, Me.Paths)
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString, "Init")
                 Return result
             End If
@@ -188,7 +188,7 @@ Friend Class AU2x8306
 
             ' Tasks common to all units: close other files, delete JALRALOR files in My Documents Folder , ...
             result = My.Component.InitComplete.FinalTasks(Me.Resources, Me.Paths)
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString, "InitComplete")
                 Return result
             End If
@@ -214,7 +214,7 @@ Friend Class AU2x8306
 
             ' Tasks common to all units - close othes file - reset power point preferences
             result = My.Component.PreTest.CommonTasks(Me.Resources)
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return result
             End If
@@ -224,28 +224,28 @@ Friend Class AU2x8306
 
             ' Get presentation in application active windows SendMessage
             result = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, Me.currentPresentation, Me.Resources.GetStringValue("File_DestinationName_1"))
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return result
             End If
 
             '' checks if document Is the Active window
             result = My.Component.PreTest.IsPresentationActive(Me.Resources, Me.currentPresentation)
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return result
             End If
 
             '' checks if tag is ok
             result = My.Component.PreTest.TagOk(Me.Resources, Me.currentPresentation)
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return result
             End If
 
             ' check if number of slide = 4
             result = My.Component.PreTest.SlidesOk(Me.Resources, Me.currentPresentation, 4)
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return result
             End If
@@ -259,7 +259,7 @@ Friend Class AU2x8306
 
             '' checks if shape is deleted Or Not
             result = My.Component.PreTest.IsFormDeleted(Me.Resources, Me.currentPresentation, 1, returnShape, MsoAutoShapeType.msoShapeRectangle)
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return result
             End If
@@ -267,21 +267,21 @@ Friend Class AU2x8306
             '' checks if shape is copied
             result = My.Component.PreTest.IsFormCopied(Me.Resources, Me.currentPresentation, 1, _
                                                        Me.Resources.GetStringValue("Var_TagRectangle"))
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return result
             End If
 
             ' check if shape is grouped or not
             result = My.Component.PreTest.IsFormGrouped(Me.Resources, Me.currentPresentation, 1, returnShape)
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return result
             End If
 
             ' Tasks common to all units - minimize application - display slide show dialog
             result = My.Component.PreTest.FinalTasks(Me.Resources)
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return result
             End If
@@ -335,12 +335,12 @@ Friend Class AU2x8306
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_SRF")
                 ' A wrong size is a scored outcome, not a readiness failure. It still returns
                 ' Ready, with a score of 0.
-                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.Ok)
             ElseIf System.Math.Round(currentPresentation.Slides(1).Shapes(returnShape.ShapeIndex).Width, 3) <> size Then
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_A")
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_A")
-                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             '' TEST OK:
@@ -360,7 +360,7 @@ Friend Class AU2x8306
         End Try
 
         Tools.Tracehelp.FinTrace(Me.GetType().ToString, "Test", "Ok")
-        Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.Ready)
+        Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.Ok)
     End Function
 
 
@@ -373,13 +373,13 @@ Friend Class AU2x8306
             result = My.Component.TestComplete.CommonTasks(Me.Resources)
             ' On a failed cleanup, application settings are still restored before returning.
             ' Presentation settings are not restored on this path.
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
-                If result.ReadyState = ReadyState.EnuReadyState.NotReady Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                If result.ReadyState = ReadyState.EnuReadyState.Ko Then
                     ' Only NotReady triggers closing the folder files. Any other failing state
                     ' goes straight to restoring application settings.
                     result = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), _
                                                                                  Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-                    If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+                    If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         Tools.Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
                         Return result
                     End If
@@ -397,7 +397,7 @@ Friend Class AU2x8306
 
             '' Close all opened files except workingFile/ presentation page 4
             result = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return result
             End If
@@ -408,7 +408,7 @@ Friend Class AU2x8306
             ' Tasks common to all units - stops macro execution - close all opened files
             result = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), _
                                                                          Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return result
             End If
@@ -418,7 +418,7 @@ Friend Class AU2x8306
 
             ' Tasks common to all units: close test off application, Fin Hidden Presentation, delete files in JALRALOR folder, restart computer ...
             result = My.Component.TestComplete.FinalTasks(Me.Resources, Me.Paths)
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return result
             End If

@@ -70,7 +70,7 @@ Friend Class AU2x8307
 
             ' Every early return closes the trace with FinTrace, so each DebutTrace in this
             ' class has a matching FinTrace on every path.
-            If (readyStateReturned.ReadyState <> Component_Assigned_Unit.ReadyState.EnuReadyState.Ready) Then
+            If (readyStateReturned.ReadyState <> Component_Assigned_Unit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return readyStateReturned
             End If
@@ -78,7 +78,7 @@ Friend Class AU2x8307
             ' Teste si une boite de dialogue est déjà ouverte
             readyStateReturned = My.Component.PreInit.IsDialogBoxClosed(Me.Resources)
 
-            If (readyStateReturned.ReadyState <> Component_Assigned_Unit.ReadyState.EnuReadyState.Ready) Then
+            If (readyStateReturned.ReadyState <> Component_Assigned_Unit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return readyStateReturned
             End If
@@ -92,7 +92,7 @@ Friend Class AU2x8307
 
             readyStateReturned = My.Component.PreInit.FinalTasks(Me.Resources)
 
-            If (readyStateReturned.ReadyState <> Component_Assigned_Unit.ReadyState.EnuReadyState.Ready) Then
+            If (readyStateReturned.ReadyState <> Component_Assigned_Unit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return readyStateReturned
             End If
@@ -125,7 +125,7 @@ Friend Class AU2x8307
 
             Dim readyStateReturned As Component_Assigned_Unit.ReadyState = My.Component.Init.CommonTasks(Me.Resources, Me.Paths)
 
-            If (readyStateReturned.ReadyState <> Component_Assigned_Unit.ReadyState.EnuReadyState.Ready) Then
+            If (readyStateReturned.ReadyState <> Component_Assigned_Unit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "Init")
                 Return readyStateReturned
             End If
@@ -195,7 +195,7 @@ Friend Class AU2x8307
 
             Dim readyStateReturned As Component_Assigned_Unit.ReadyState = My.Component.InitComplete.FinalTasks(Me.Resources, Me.Paths)
 
-            If (readyStateReturned.ReadyState <> Component_Assigned_Unit.ReadyState.EnuReadyState.Ready) Then
+            If (readyStateReturned.ReadyState <> Component_Assigned_Unit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "InitComplete")
                 Return readyStateReturned
             End If
@@ -225,7 +225,7 @@ Friend Class AU2x8307
 
             Dim readyStateReturned As Component_Assigned_Unit.ReadyState = My.Component.PreTest.CommonTasks(Me.Resources)
 
-            If (readyStateReturned.ReadyState <> Component_Assigned_Unit.ReadyState.EnuReadyState.Ready) Then
+            If (readyStateReturned.ReadyState <> Component_Assigned_Unit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return readyStateReturned
             End If
@@ -234,27 +234,27 @@ Friend Class AU2x8307
 
             readyStateReturned = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, presentation, DirectCast(Me.Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
 
-            If (readyStateReturned.ReadyState <> Component_Assigned_Unit.ReadyState.EnuReadyState.Ready) Then
+            If (readyStateReturned.ReadyState <> Component_Assigned_Unit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return readyStateReturned
             End If
 
             readyStateReturned = My.Component.PreTest.IsPresentationActive(Me.Resources, presentation)
-            If (readyStateReturned.ReadyState <> Component_Assigned_Unit.ReadyState.EnuReadyState.Ready) Then
+            If (readyStateReturned.ReadyState <> Component_Assigned_Unit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return readyStateReturned
             End If
 
             readyStateReturned = My.Component.PreTest.TagOk(Me.Resources, presentation)
 
-            If (readyStateReturned.ReadyState <> Component_Assigned_Unit.ReadyState.EnuReadyState.Ready) Then
+            If (readyStateReturned.ReadyState <> Component_Assigned_Unit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return readyStateReturned
             End If
 
             readyStateReturned = My.Component.PreTest.SlidesOk(Me.Resources, presentation, 4)
 
-            If (readyStateReturned.ReadyState <> Component_Assigned_Unit.ReadyState.EnuReadyState.Ready) Then
+            If (readyStateReturned.ReadyState <> Component_Assigned_Unit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return readyStateReturned
             End If
@@ -268,26 +268,26 @@ Friend Class AU2x8307
             ' reported first, with the restart dialog, instead of a later message.
             readyStateReturned = IsFormDeleted307(Me.Resources, presentation, 1, returnShape)
 
-            If (readyStateReturned.ReadyState <> Component_Assigned_Unit.ReadyState.EnuReadyState.Ready) Then
+            If (readyStateReturned.ReadyState <> Component_Assigned_Unit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return readyStateReturned
             End If
 
             readyStateReturned = My.Component.PreTest.IsFormCopied(Me.Resources, presentation, 1, DirectCast(Me.Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_TagTriangle"))
-            If (readyStateReturned.ReadyState <> Component_Assigned_Unit.ReadyState.EnuReadyState.Ready) Then
+            If (readyStateReturned.ReadyState <> Component_Assigned_Unit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return readyStateReturned
             End If
 
             readyStateReturned = My.Component.PreTest.IsFormGrouped(Me.Resources, presentation, 1, returnShape)
-            If (readyStateReturned.ReadyState <> Component_Assigned_Unit.ReadyState.EnuReadyState.Ready) Then
+            If (readyStateReturned.ReadyState <> Component_Assigned_Unit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return readyStateReturned
             End If
 
             readyStateReturned = My.Component.PreTest.FinalTasks(Me.Resources)
 
-            If (readyStateReturned.ReadyState <> Component_Assigned_Unit.ReadyState.EnuReadyState.Ready) Then
+            If (readyStateReturned.ReadyState <> Component_Assigned_Unit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return readyStateReturned
             End If
@@ -337,7 +337,7 @@ Friend Class AU2x8307
                 Tracehelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_D")
                 ' A wrong answer still returns Ready. The outcome is carried in result.Score
                 ' and result.Message, not in the ready state.
-                Return New Component_Assigned_Unit.ReadyState(Component_Assigned_Unit.ReadyState.EnuReadyState.Ready)
+                Return New Component_Assigned_Unit.ReadyState(Component_Assigned_Unit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Width and height are rounded to three decimals before an exact compare. For
@@ -350,7 +350,7 @@ Friend Class AU2x8307
                 result.Message = DirectCast(Me.Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_A")
 
                 Tracehelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_A")
-                Return New Component_Assigned_Unit.ReadyState(Component_Assigned_Unit.ReadyState.EnuReadyState.Ready)
+                Return New Component_Assigned_Unit.ReadyState(Component_Assigned_Unit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Position uses the same three-decimal rounding, with Top against 56.693 and Left
@@ -361,7 +361,7 @@ Friend Class AU2x8307
                 result.Message = DirectCast(Me.Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_B")
 
                 Tracehelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_B")
-                Return New Component_Assigned_Unit.ReadyState(Component_Assigned_Unit.ReadyState.EnuReadyState.Ready)
+                Return New Component_Assigned_Unit.ReadyState(Component_Assigned_Unit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Rotation must be exactly 0, with no rounding as used for size and position.
@@ -372,7 +372,7 @@ Friend Class AU2x8307
                 result.Message = DirectCast(Me.Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_C")
 
                 Tracehelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_C")
-                Return New Component_Assigned_Unit.ReadyState(Component_Assigned_Unit.ReadyState.EnuReadyState.Ready)
+                Return New Component_Assigned_Unit.ReadyState(Component_Assigned_Unit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' The baseline was read in InitComplete before the learner worked, so this fails
@@ -385,7 +385,7 @@ Friend Class AU2x8307
                 result.Message = DirectCast(Me.Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_SRF")
 
                 Tracehelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_SRF")
-                Return New Component_Assigned_Unit.ReadyState(Component_Assigned_Unit.ReadyState.EnuReadyState.Ready)
+                Return New Component_Assigned_Unit.ReadyState(Component_Assigned_Unit.ReadyState.EnuReadyState.Ok)
             End If
 
 
@@ -407,7 +407,7 @@ Friend Class AU2x8307
         End Try
 
         Tracehelp.FinTrace(Me.GetType().ToString, "Test", "Ok")
-        Return New Component_Assigned_Unit.ReadyState(Component_Assigned_Unit.ReadyState.EnuReadyState.Ready)
+        Return New Component_Assigned_Unit.ReadyState(Component_Assigned_Unit.ReadyState.EnuReadyState.Ok)
 
     End Function
 #End Region
@@ -421,15 +421,15 @@ Friend Class AU2x8307
 
             Dim readyStateReturned As Component_Assigned_Unit.ReadyState = My.Component.TestComplete.CommonTasks(Me.Resources)
 
-            If (readyStateReturned.ReadyState <> Component_Assigned_Unit.ReadyState.EnuReadyState.Ready) Then
-                If (readyStateReturned.ReadyState = Component_Assigned_Unit.ReadyState.EnuReadyState.Warning) Then
+            If (readyStateReturned.ReadyState <> Component_Assigned_Unit.ReadyState.EnuReadyState.Ok) Then
+                If (readyStateReturned.ReadyState = Component_Assigned_Unit.ReadyState.EnuReadyState.Ko) Then
 
                     ' On a Warning, the files in the warning and template folders are closed
                     ' first. If that fails, its own state is returned and the saved parameters
                     ' are not restored.
-                    Dim closeAllFilesInJalralorFoldersReadyState As Component_Assigned_Unit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WarningFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+                    Dim closeAllFilesInJalralorFoldersReadyState As Component_Assigned_Unit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
 
-                    If (closeAllFilesInJalralorFoldersReadyState.ReadyState <> Component_Assigned_Unit.ReadyState.EnuReadyState.Ready) Then
+                    If (closeAllFilesInJalralorFoldersReadyState.ReadyState <> Component_Assigned_Unit.ReadyState.EnuReadyState.Ok) Then
                         Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
                         Return closeAllFilesInJalralorFoldersReadyState
                     End If
@@ -447,15 +447,15 @@ Friend Class AU2x8307
             My.Component.TestComplete.CloseWorkingFile(Me.Resources)
 
             readyStateReturned = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If (readyStateReturned.ReadyState <> Component_Assigned_Unit.ReadyState.EnuReadyState.Ready) Then
+            If (readyStateReturned.ReadyState <> Component_Assigned_Unit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return readyStateReturned
             End If
 
             My.Component.TestComplete.RestoreParamApplication(savedUserParameters)
 
-            readyStateReturned = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WarningFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-            If (readyStateReturned.ReadyState <> Component_Assigned_Unit.ReadyState.EnuReadyState.Ready) Then
+            readyStateReturned = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+            If (readyStateReturned.ReadyState <> Component_Assigned_Unit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return readyStateReturned
             End If
@@ -464,7 +464,7 @@ Friend Class AU2x8307
 
             readyStateReturned = My.Component.TestComplete.FinalTasks(Me.Resources, Me.Paths)
 
-            If (readyStateReturned.ReadyState <> Component_Assigned_Unit.ReadyState.EnuReadyState.Ready) Then
+            If (readyStateReturned.ReadyState <> Component_Assigned_Unit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return readyStateReturned
             End If
@@ -524,7 +524,7 @@ Friend Class AU2x8307
             End If
 
             Tracehelp.FinTrace(Me.GetType().ToString, "IsFormDeleted307", "Ok")
-            Return New Component_Assigned_Unit.ReadyState(Component_Assigned_Unit.ReadyState.EnuReadyState.Ready)
+            Return New Component_Assigned_Unit.ReadyState(Component_Assigned_Unit.ReadyState.EnuReadyState.Ok)
 
         Catch ex As Common.Exceptions.WindowsApplicationException
 

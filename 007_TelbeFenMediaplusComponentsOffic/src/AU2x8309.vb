@@ -31,7 +31,7 @@ Friend Class AU2x8309
     ''' Working copy opened in Init. PreTest passes it ByRef to GetPresentation, which may
     ''' replace it before the checks run.
     ''' </summary>
-    Private presentation As PowerPoint.Presentation = Nothing
+    Private presentation As Microsoft.Office.Interop.PowerPoint.Presentation = Nothing
 #End Region
 
 #Region "Enums"
@@ -151,7 +151,7 @@ Friend Class AU2x8309
                 Return lReadyState
             End If
 
-            Dim fis As New TelbeFen.Mediaplus.Client.Plugin.Base.Component.FolderInfos With {.SourceFolder = Paths.SourceFilePath, .DestinationFolder = Paths.WorkFolder(Me.Resources)}
+            Dim fis As New TelbeFen.Mediaplus.Client.Plugin.Base.Component.FolderInfos With {.SourceFolder = Paths.SourceFilePath, .DestinationFolder = Paths.WorkingFolder(Me.Resources)}
             ' Both names come from resources. The exercise opens only the copy in the work
             ' folder, so the source file is never edited.
             fi = New TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileInfos(Me.Resources.GetStringValue("File_SourceName_1"), Me.Resources.GetStringValue("File_DestinationName_1"))
@@ -165,7 +165,7 @@ Friend Class AU2x8309
             ' If the open returns Nothing, the window is left as it is and the rest of Init
             ' still runs.
             If Not presentation Is Nothing Then
-                My.Component.ApplicationManager.Application.ActiveWindow.WindowState = PowerPoint.PpWindowState.ppWindowMaximized
+                My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Microsoft.Office.Interop.PowerPoint.PpWindowState.ppWindowMaximized
             End If
 
             ' Depends on userParameters from PreInit. If PreInit did not run, Nothing is
@@ -206,7 +206,7 @@ Friend Class AU2x8309
             My.Component.InitComplete.CommonTasks(presentation)
 
             'Affichage de la diapo 2
-            My.Component.InitComplete.ActiveSlide(PowerPoint.PpViewType.ppViewNormal, 2, True)
+            My.Component.InitComplete.ActiveSlide(Microsoft.Office.Interop.PowerPoint.PpViewType.ppViewNormal, 2, True)
 
             'Tag sur la diapo n°2
             My.Component.InitComplete.TagShapes(My.Component.ApplicationManager.Application.ActivePresentation, 2, False)
@@ -388,8 +388,8 @@ Friend Class AU2x8309
                 ' When CommonTasks returns Initilialization, files in the work and template
                 ' folders are closed and the application parameters are restored. Presentation
                 ' parameters are not restored on this path.
-                If lReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Initilialization Then 'Dossier employé non trouvé
-                    Dim ValState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkFolder(Resources), Paths.TemplateFolder(Resources), Resources)
+                If lReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then 'Dossier employé non trouvé
+                    Dim ValState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
                     If ValState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return ValState
@@ -418,7 +418,7 @@ Friend Class AU2x8309
             ' files have been closed.
             My.Component.TestComplete.RestoreParamApplication(userParameters)
 
-            lReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkFolder(Resources), Paths.TemplateFolder(Resources), Resources)
+            lReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
             If lReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return lReadyState

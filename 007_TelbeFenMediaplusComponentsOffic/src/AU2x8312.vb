@@ -81,7 +81,7 @@ Friend Class AU2x8312
 
             'vérifie que l'application est installée sur la machine de l'apprenant
             res = My.Component.PreInit.isApplicationInstalled(Me.Resources)
-            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Every early return ends the trace first so each DebutTrace has a matching
                 ' FinTrace.
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
@@ -89,7 +89,7 @@ Friend Class AU2x8312
             End If
             'vérifie qu'aucune application dans la même famille ne soit déjà en cours d'execution
             res = My.Component.PreInit.IsDialogBoxClosed(Me.Resources)
-            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return res
             End If
@@ -98,7 +98,7 @@ Friend Class AU2x8312
             ' object.
             userParameters = My.Component.PreInit.SaveParamApplication(Me.Resources)
             res = My.Component.PreInit.FinalTasks(Me.Resources)
-            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return res
             End If
@@ -131,7 +131,7 @@ Friend Class AU2x8312
         Tracehelp.DebutTrace(Me.GetType.ToString, "Init")
         Try
             Dim res = My.Component.Init.CommonTasks(Me.Resources, Me.Paths)
-            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "Init")
                 Return res
             End If
@@ -196,7 +196,7 @@ Friend Class AU2x8312
             ' Saves after tagging so the copy on disk carries the tags checked in PreTest.
             My.Component.ApplicationManager.Application.CommandBars.ExecuteMso("FileSave")
             Dim res = My.Component.InitComplete.FinalTasks(Me.Resources, Me.Paths)
-            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "InitComplete")
                 Return res
             End If
@@ -223,7 +223,7 @@ Friend Class AU2x8312
         Tracehelp.DebutTrace(Me.GetType.ToString, "PreTest")
         Try
             Dim readyState = My.Component.PreTest.CommonTasks(Me.Resources)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return readyState
             End If
@@ -231,25 +231,25 @@ Friend Class AU2x8312
             My.Component.ApplicationManager.Activate(False)
 
             readyState = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, presentation, Me.Resources.GetStringValue("File_DestinationName_1"))
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return readyState
             End If
 
             readyState = My.Component.PreTest.IsPresentationActive(Me.Resources, presentation)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return readyState
             End If
 
             readyState = My.Component.PreTest.TagOk(Me.Resources, presentation)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return readyState
             End If
 
             readyState = My.Component.PreTest.SlidesOk(Me.Resources, presentation, 4)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
@@ -258,7 +258,7 @@ Friend Class AU2x8312
             ' The title is located on slide 1 by the tag named in Var_TagTitle, and its state is
             ' kept for Test.
             readyState = My.Component.PreTest.TagShapeOk(Me.Resources, presentation, 1, Me.Resources.GetStringValue("Var_TagTitle"), shapeStateTitle, True)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return readyState
             End If
@@ -267,20 +267,20 @@ Friend Class AU2x8312
             ' whatever this call leaves in it. The counts compared are those recorded in
             ' InitComplete.
             readyState = My.Component.PreTest.IsSlideMasterOK(Me.Resources, presentation, countShapeDesign, 1, customLayout, countShapeLayout, 1)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return readyState
             End If
 
             ' Must run after IsSlideMasterOK so customLayout has been handed to that call first.
             readyState = CheckMask(Me.Resources, presentation, customLayout)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return readyState
             End If
 
             readyState = My.Component.PreTest.FinalTasks(Me.Resources)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return readyState
             End If
@@ -324,7 +324,7 @@ Friend Class AU2x8312
                 Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_SRF")
                 ' A wrong answer is a normal outcome, so the state is still Ready; only the trace
                 ' label differs from the success path.
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             Else
                 result.Score = 100
                 result.Message = Me.Resources.HtmlWellDone
@@ -340,7 +340,7 @@ Friend Class AU2x8312
             Throw ex2
         End Try
         Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
 
@@ -354,13 +354,13 @@ Friend Class AU2x8312
             Dim res As AssignedUnit.ReadyState
 
             res = My.Component.TestComplete.CommonTasks(Me.Resources)
-            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only NotReady closes the open files first. Any non-Ready result still restores
                 ' application settings and returns that result, and RestoreParamPresentation is
                 ' not called on this path.
-                If res.ReadyState = AssignedUnit.ReadyState.EnuReadyState.NotReady Then
+                If res.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     res = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-                    If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                    If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return res
                     End If
@@ -376,7 +376,7 @@ Friend Class AU2x8312
 
 
             res = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return res
             End If
@@ -387,7 +387,7 @@ Friend Class AU2x8312
 
 
             res = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return res
             End If
@@ -395,7 +395,7 @@ Friend Class AU2x8312
             My.Component.TestComplete.QuitAppForHiddenPresentation()
 
             res = My.Component.TestComplete.FinalTasks(Me.Resources, Me.Paths)
-            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return res
             End If
@@ -467,7 +467,7 @@ Friend Class AU2x8312
             Throw ex2
         End Try
         Tracehelp.FinTrace(Me.GetType.ToString, "CheckMask", "OK")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready, msgContent)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok, msgContent)
     End Function
 #End Region
 

@@ -81,7 +81,7 @@ Friend Class AU2x8316
 
             returnState = My.Component.PreInit.isApplicationInstalled(Resources)
 
-            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes Then
+            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreInit")
 
@@ -91,7 +91,7 @@ Friend Class AU2x8316
 
             returnState = My.Component.PreInit.IsDialogBoxClosed(Resources)
 
-            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes Then
+            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreInit")
 
@@ -108,7 +108,7 @@ Friend Class AU2x8316
 
             returnState = My.Component.PreInit.FinalTasks(Resources)
 
-            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes Then
+            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreInit")
 
@@ -160,7 +160,7 @@ Friend Class AU2x8316
 
             Dim returnState As AssignedUnit.ReadyState = My.Component.Init.CommonTasks(Resources, Paths)
 
-            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes Then
+            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType().ToString, "Init")
 
@@ -171,7 +171,7 @@ Friend Class AU2x8316
             Dim folderInfos As New Base.Component.FolderInfos
             With folderInfos
                 .SourceFolder = Paths.SourceFilePath
-                .DestinationFolder = Paths.WorkingFilePath(Resources)
+                .DestinationFolder = Paths.WorkingFolder(Resources)
             End With
             fileInfos = New Base.Component.FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
             folderInfos.FileInfosList.Add(fileInfos)
@@ -265,7 +265,7 @@ Friend Class AU2x8316
 
             returnState = My.Component.InitComplete.FinalTasks(Resources, Paths)
 
-            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes Then
+            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType().ToString, "InitComplete")
 
@@ -322,7 +322,7 @@ Friend Class AU2x8316
 
             returnState = My.Component.PreTest.CommonTasks(Resources)
 
-            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes Then
+            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
 
@@ -336,7 +336,7 @@ Friend Class AU2x8316
 
             returnState = My.Component.PreTest.GetPresentation(Resources, Paths, presentation, Resources.GetStringValue("File_DestinationName_1"))
 
-            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes Then
+            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
 
@@ -346,7 +346,7 @@ Friend Class AU2x8316
 
             returnState = My.Component.PreTest.IsPresentationActive(Resources, presentation)
 
-            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes Then
+            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
 
@@ -356,7 +356,7 @@ Friend Class AU2x8316
 
             returnState = My.Component.PreTest.TagOk(Resources, presentation)
 
-            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes Then
+            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return returnState
             End If
@@ -365,7 +365,7 @@ Friend Class AU2x8316
             ' stands.
             returnState = My.Component.PreTest.SlidesOk(Resources, presentation, 4)
 
-            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes Then
+            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return returnState
             End If
@@ -392,7 +392,7 @@ Friend Class AU2x8316
 
                 returnState = My.Component.PreTest.IsFormDeleted(Resources, presentation, 1, shape, autoShapeCode)
 
-                If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes Then
+                If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                     Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
 
@@ -402,7 +402,7 @@ Friend Class AU2x8316
 
                 returnState = My.Component.PreTest.IsFormGrouped(Resources, presentation, 1, shape)
 
-                If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes Then
+                If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                     Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
 
@@ -424,7 +424,7 @@ Friend Class AU2x8316
 
                 returnState = My.Component.PreTest.IsFormCopied(Resources, presentation, 1, nameForm)
 
-                If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes Then
+                If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                     Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
 
@@ -436,7 +436,7 @@ Friend Class AU2x8316
 
             returnState = My.Component.PreTest.FinalTasks(Resources)
 
-            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes Then
+            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
 
@@ -500,7 +500,7 @@ Friend Class AU2x8316
                 result.Message = Resources.GetStringValue("Html_Response_A")
                 Tracehelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_A")
 
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Yes)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
 
@@ -513,7 +513,7 @@ Friend Class AU2x8316
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_C")
                 Tracehelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Yes)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             End If
 
@@ -525,7 +525,7 @@ Friend Class AU2x8316
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_SRF")
                 Tracehelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_SRF")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Yes)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Each Left is compared exactly with the value recorded in InitComplete, so any
@@ -536,7 +536,7 @@ Friend Class AU2x8316
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_D")
                 Tracehelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_D")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Yes)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Scoring is all or nothing: the first failed check returns 0 with its own
@@ -564,7 +564,7 @@ Friend Class AU2x8316
 
         End Try
         Tracehelp.FinTrace(Me.GetType().ToString, "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Yes)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -582,17 +582,17 @@ Friend Class AU2x8316
 
             Dim returnState As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Resources)
 
-            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes Then
+            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' When CommonTasks does not return Yes, the working presentation is not
                 ' restored or closed here. Only the No state first closes the files in the
                 ' working and template folders. In both cases the application settings are
                 ' restored and CommonTasks' state is returned.
-                If returnState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.No Then
+                If returnState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
 
-                    returnState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFilePath(Resources), Paths.TemplateFolder(Resources), Resources)
+                    returnState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
 
-                    If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes Then
+                    If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                         Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
 
@@ -620,7 +620,7 @@ Friend Class AU2x8316
 
             returnState = My.Component.TestComplete.CloseOtherFiles(Resources)
 
-            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes Then
+            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
 
@@ -630,9 +630,9 @@ Friend Class AU2x8316
 
             My.Component.TestComplete.RestoreParamApplication(userParameters)
 
-            returnState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFilePath(Resources), Paths.TemplateFolder(Resources), Resources)
+            returnState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
 
-            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes Then
+            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
 
@@ -645,7 +645,7 @@ Friend Class AU2x8316
 
             returnState = My.Component.TestComplete.FinalTasks(Resources, Paths)
 
-            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes Then
+            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
 

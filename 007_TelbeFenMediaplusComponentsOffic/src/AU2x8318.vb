@@ -64,14 +64,14 @@ Friend Class AU2x8318
             ' The installed check runs before the dialog-box check. Both return before
             ' CommonTasks, so nothing is changed when the application is missing or busy.
             ras = My.Component.PreInit.isApplicationInstalled(Resources)
-            If ras.ReadyState = ReadyState.EnuReadyState.Ready Then
+            If ras.ReadyState = ReadyState.EnuReadyState.Ok Then
             Else
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return ras
             End If
 
             ras = My.Component.PreInit.IsDialogBoxClosed(Resources)
-            If ras.ReadyState = ReadyState.EnuReadyState.Ready Then
+            If ras.ReadyState = ReadyState.EnuReadyState.Ok Then
             Else
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return ras
@@ -86,7 +86,7 @@ Friend Class AU2x8318
 
             'Mode création 
             ras = My.Component.PreInit.FinalTasks(Resources)
-            If ras.ReadyState = ReadyState.EnuReadyState.Ready Then
+            If ras.ReadyState = ReadyState.EnuReadyState.Ok Then
             Else
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return ras
@@ -123,7 +123,7 @@ Friend Class AU2x8318
             ' Runs before the copy, so a state that is not Ready leaves the working folder
             ' untouched.
             Dim ras As ReadyState = My.Component.Init.CommonTasks(Resources, Paths)
-            If ras.ReadyState = ReadyState.EnuReadyState.Ready Then
+            If ras.ReadyState = ReadyState.EnuReadyState.Ok Then
             Else
                 Tracehelp.FinTrace(Me.GetType.ToString, "Init")
                 Return ras
@@ -211,7 +211,7 @@ Friend Class AU2x8318
             ' Any state other than Ready from FinalTasks is returned as is; the file has already
             ' been saved.
             Dim ras As ReadyState = My.Component.InitComplete.FinalTasks(Resources, Paths)
-            If ras.ReadyState = ReadyState.EnuReadyState.Ready Then
+            If ras.ReadyState = ReadyState.EnuReadyState.Ok Then
             Else
                 Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return ras
@@ -254,7 +254,7 @@ Friend Class AU2x8318
 
             ' 1 - Vérifier que nous sommes sur le bon point 
             ras = My.Component.PreTest.CommonTasks(Resources)
-            If ras.ReadyState = ReadyState.EnuReadyState.Ready Then
+            If ras.ReadyState = ReadyState.EnuReadyState.Ok Then
             Else
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ras
@@ -265,7 +265,7 @@ Friend Class AU2x8318
 
             ' Vérifier que le document est ouvert et le mettre en focus
             ras = My.Component.PreTest.GetPresentation(Resources, Paths, presentation, Resources.GetStringValue("File_DestinationName_1"))
-            If ras.ReadyState = ReadyState.EnuReadyState.Ready Then
+            If ras.ReadyState = ReadyState.EnuReadyState.Ok Then
             Else
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ras
@@ -273,7 +273,7 @@ Friend Class AU2x8318
 
             ' Vérifier que le document est toujours actif
             ras = My.Component.PreTest.IsPresentationActive(Resources, presentation)
-            If ras.ReadyState = ReadyState.EnuReadyState.Ready Then
+            If ras.ReadyState = ReadyState.EnuReadyState.Ok Then
             Else
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ras
@@ -281,7 +281,7 @@ Friend Class AU2x8318
 
             ' Vérifier que le document est toujours tagué
             ras = My.Component.PreTest.TagOk(Resources, presentation)
-            If ras.ReadyState = ReadyState.EnuReadyState.Ready Then
+            If ras.ReadyState = ReadyState.EnuReadyState.Ok Then
             Else
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ras
@@ -289,7 +289,7 @@ Friend Class AU2x8318
 
             ' Vérifier que les diapositives existent
             ras = My.Component.PreTest.SlidesOk(Resources, presentation, 4)
-            If ras.ReadyState = ReadyState.EnuReadyState.Ready Then
+            If ras.ReadyState = ReadyState.EnuReadyState.Ok Then
             Else
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ras
@@ -309,7 +309,7 @@ Friend Class AU2x8318
                 ' Each of the six squares must still exist and still be a rectangle. The first
                 ' failure returns the dialog state, and the rest are not checked.
                 ras = IsFormDeleted318(Resources, presentation, 1, shape, typeShape)
-                If ras.ReadyState = ReadyState.EnuReadyState.Ready Then
+                If ras.ReadyState = ReadyState.EnuReadyState.Ok Then
                 Else
                     Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                     Return ras
@@ -321,7 +321,7 @@ Friend Class AU2x8318
                 ' Runs after the deletion check. A pasted copy of a square is detected by tag
                 ' name, so this loop needs the same six names.
                 ras = My.Component.PreTest.IsFormCopied(Resources, presentation, 1, tagName)
-                If ras.ReadyState = ReadyState.EnuReadyState.Ready Then
+                If ras.ReadyState = ReadyState.EnuReadyState.Ok Then
                 Else
                     Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                     Return ras
@@ -330,7 +330,7 @@ Friend Class AU2x8318
 
             ' Only reached when all six squares passed both loops.
             ras = My.Component.PreTest.FinalTasks(Resources)
-            If ras.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If ras.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ras
             End If
@@ -386,7 +386,7 @@ Friend Class AU2x8318
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_SRF")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             'Si >1 groupes écran rouge B, 
@@ -394,7 +394,7 @@ Friend Class AU2x8318
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             'Si identités non cubes => écran rouge NE MERITE PAS SRF élève n à fait preuve de résultat favorable
@@ -405,7 +405,7 @@ Friend Class AU2x8318
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_SRF")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             'Si le groupe ne contient pas 6 éléments => C
@@ -415,7 +415,7 @@ Friend Class AU2x8318
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_C")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
 
@@ -428,7 +428,7 @@ Friend Class AU2x8318
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
             ' Puts the six squares back into one group, so the saved slide still holds a group
             ' after a passing test.
@@ -456,7 +456,7 @@ Friend Class AU2x8318
         ' Every path through Test that does not throw returns Ready. The verdict is carried only
         ' by result.
         Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New ReadyState(ReadyState.EnuReadyState.Ready)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -476,13 +476,13 @@ Friend Class AU2x8318
 
 
             ' If CommonTasks is not Ready, the normal closing sequence below is skipped.
-            If ras.ReadyState <> ReadyState.EnuReadyState.Ready Then
-                If ras.ReadyState = ReadyState.EnuReadyState.None Then
-                    ' The None state alone first closes every file in the working and template
+            If ras.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                If ras.ReadyState = ReadyState.EnuReadyState.Ko Then
+                    ' The Ko state alone first closes every file in the working and template
                     ' folders. A failure there is returned before the user configuration is
                     ' restored.
                     Dim ras2 As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If ras2.ReadyState = ReadyState.EnuReadyState.Ready Then
+                    If ras2.ReadyState = ReadyState.EnuReadyState.Ok Then
                     Else
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return ras2
@@ -501,7 +501,7 @@ Friend Class AU2x8318
             ' files happen before the application settings are restored.
             My.Component.TestComplete.CloseWorkingFile(Resources, 1)
             ras = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If ras.ReadyState = ReadyState.EnuReadyState.Ready Then
+            If ras.ReadyState = ReadyState.EnuReadyState.Ok Then
             Else
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return ras
@@ -510,7 +510,7 @@ Friend Class AU2x8318
             ' Runs only after the other files closed with Ready. The folder sweep then follows.
             My.Component.TestComplete.RestoreParamApplication(userParameters)
             ras = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-            If ras.ReadyState = ReadyState.EnuReadyState.Ready Then
+            If ras.ReadyState = ReadyState.EnuReadyState.Ok Then
             Else
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return ras
@@ -519,7 +519,7 @@ Friend Class AU2x8318
             ' Runs only after every file step returned Ready; FinalTasks comes last.
             My.Component.TestComplete.QuitAppForHiddenPresentation()
             ras = My.Component.TestComplete.FinalTasks(Resources, Paths)
-            If ras.ReadyState = ReadyState.EnuReadyState.Ready Then
+            If ras.ReadyState = ReadyState.EnuReadyState.Ok Then
             Else
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return ras
@@ -606,7 +606,7 @@ Friend Class AU2x8318
                 Try
                     ' An Identite value shorter than three characters makes Substring throw
                     ' ArgumentOutOfRangeException. The empty Catch below then skips that item.
-                    If groupShape.GroupItems(Item).Tags.Item("Identite").Substring(0, 3) = "JALRALOR" Then
+                    If groupShape.GroupItems(Item).Tags.Item("Identite").Substring(0, 8) = "JALRALOR" Then
                         QuestiontagList.Add(groupShape.GroupItems(Item).Tags.Item("Identite"))
                     End If
                 Catch ex As ArgumentOutOfRangeException
@@ -732,7 +732,7 @@ Friend Class AU2x8318
         End Try
 
         Tracehelp.FinTrace(Me.GetType.ToString, "IsFormDeleted318", "Ok")
-        Return New ReadyState(ReadyState.EnuReadyState.Ready)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
     End Function
 

@@ -133,7 +133,7 @@ Friend Class AU2x8320
                 Return State
             End If
 
-            Dim FoldersInfos As FolderInfos = New FolderInfos() With {.SourceFolder = Paths.SourceFilePath, .DestinationFolder = Paths.DestinationFolder(Resources)}
+            Dim FoldersInfos As FolderInfos = New FolderInfos() With {.SourceFolder = Paths.SourceFilePath, .DestinationFolder = Paths.WorkingFolder(Resources)}
 
             FileInfos = New FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
 
@@ -378,11 +378,11 @@ Friend Class AU2x8320
                 ' On Cancel the folder files are closed before returning. In every non-Ok case
                 ' only the application parameters are restored, and the presentation parameters
                 ' are not.
-                If State.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Cancel Then
+                If State.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
 
                     ' The close uses the destination and template folders so that files left open
                     ' by a cancelled test do not remain after the unit.
-                    Dim closeState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.DestinationFolder(Resources), Paths.TemplateFolder(Resources), Resources)
+                    Dim closeState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
                     If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return closeState
@@ -407,7 +407,7 @@ Friend Class AU2x8320
             ' folder-wide close and the quit.
             My.Component.TestComplete.RestoreParamApplication(userParameters)
 
-            State = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.DestinationFolder(Resources), Paths.TemplateFolder(Resources), Resources)
+            State = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
             If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return State

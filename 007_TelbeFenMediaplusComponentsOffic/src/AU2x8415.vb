@@ -99,7 +99,7 @@ Friend Class AU2x8415
        ''' <summary>
        ''' Instance of the current Presentation to test
        ''' </summary>
-       Dim Presentation As Powerpoint.Presentation = Nothing
+       Dim Presentation As Microsoft.Office.Interop.PowerPoint.Presentation = Nothing
 
 #End Region
 
@@ -121,13 +121,13 @@ Friend Class AU2x8415
            Try
 
                ReadyState = My.Component.PreInit.isApplicationInstalled(Resources)
-               If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.YES Then
+               If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                    Return ReadyState
                End If
 
                ReadyState = My.Component.PreInit.IsDialogBoxClosed(Me.Resources)
-               If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.YES Then
+               If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                    Return ReadyState
                End If
@@ -141,7 +141,7 @@ Friend Class AU2x8415
 
                'FinalTasks
                ReadyState = My.Component.PreInit.FinalTasks(Resources)
-               If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.YES Then
+               If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                    Return ReadyState
                End If
@@ -177,26 +177,26 @@ Friend Class AU2x8415
        Public Overrides Function Init() As AssignedUnit.ReadyState
            'Start of the code
            Tracehelp.DebutTrace(Me.GetType.ToString, "Init")
-           Dim fiinfos As Component.FileInfos
+           Dim fiinfos As Client.Plugin.Base.Component.FileInfos
            Try
                Dim ReadyState As AssignedUnit.ReadyState
                ReadyState = My.Component.Init.CommonTasks(Resources, Paths)
-               If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.YES Then
+               If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    Tracehelp.FinTrace(Me.GetType.ToString, "Init")
                    Return ReadyState
                End If
 
                'copy file in subfolder in the working directory
 
-               Dim foinfos As New Component.FolderInfos With {
+               Dim foinfos As New Client.Plugin.Base.Component.FolderInfos With {
                    .SourceFolder = Paths.SourceFilePath,
                    .DestinationFolder = Paths(Resources)
                }
                ' The source and destination names come from resources. File_DestinationName_1 is
                ' also the key used later to reopen the file in PreTest.
-               fiinfos = New Component.FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
+               fiinfos = New Client.Plugin.Base.Component.FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
                foinfos.FileInfosList.Add(fiinfos)
-               Component.FileSystem.FileCopy(foinfos, False)
+               Client.Plugin.Base.Component.FileSystem.FileCopy(foinfos, False)
 
                ' The application is activated before the copied file is opened, so the file opens
                ' into the active window.
@@ -207,7 +207,7 @@ Friend Class AU2x8415
                ' The window is maximised only if openFile returned a presentation. Nothing here
                ' stops Init when it returns Nothing.
                If (Presentation IsNot Nothing) Then
-                   My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Powerpoint.PpWindowState.ppWindowMaximized
+                   My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Microsoft.Office.Interop.PowerPoint.PpWindowState.ppWindowMaximized
                End If
 
                'save presentation params
@@ -253,7 +253,7 @@ Friend Class AU2x8415
                My.Component.InitComplete.CommonTasks(Presentation)
 
                ' Switches to normal view on slide 3 before the shapes there are tagged.
-               My.Component.InitComplete.ActiveSlide(Powerpoint.PpViewType.ppViewNormal, 3, True)
+               My.Component.InitComplete.ActiveSlide(Microsoft.Office.Interop.PowerPoint.PpViewType.ppViewNormal, 3, True)
                ' Shapes on slide 3 are tagged here. PreTest and Test later look on slide 3 for
                ' the JALRALOR2 tag, so the slide number must stay in step with those calls.
                My.Component.InitComplete.TagShapes(My.Component.ApplicationManager.Application.ActivePresentation, 3, False)
@@ -263,7 +263,7 @@ Friend Class AU2x8415
                My.Component.ApplicationManager.Application.CommandBars.ExecuteMso("FileSave")
 
                Dim ReadyState As AssignedUnit.ReadyState = My.Component.InitComplete.FinalTasks(Resources, Paths)
-               If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.YES Then
+               If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
                    Return ReadyState
                End If
@@ -308,7 +308,7 @@ Friend Class AU2x8415
 
                'CommonTasks
                ReadyState = My.Component.PreTest.CommonTasks(Resources)
-               If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.YES Then
+               If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                    Return ReadyState
                End If
@@ -318,7 +318,7 @@ Friend Class AU2x8415
 
                'Get presentation
                ReadyState = My.Component.PreTest.GetPresentation(Resources, Paths, Presentation, Resources.GetStringValue("File_DestinationName_1"))
-               If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.YES Then
+               If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                    Return ReadyState
                End If
@@ -326,14 +326,14 @@ Friend Class AU2x8415
 
                'Presentation active
                ReadyState = My.Component.PreTest.IsPresentationActive(Resources, Presentation)
-               If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.YES Then
+               If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                    Return ReadyState
                End If
 
                'TagOk
                ReadyState = My.Component.PreTest.TagOk(Resources, Presentation)
-               If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.YES Then
+               If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                    Return ReadyState
                End If
@@ -341,19 +341,19 @@ Friend Class AU2x8415
 
                'number of slides verification
                ReadyState = My.Component.PreTest.SlidesOk(Resources, Presentation, 5)
-               If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.YES Then
+               If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                    Return ReadyState
                End If
 
                'Object Deleted
                ReadyState = My.Component.PreTest.ObjectDeletedOrAdded(Resources, Presentation, 3, "JALRALOR2", True, 1, Resources.GetBaseStringValue("Var_ObjectName3"))
-               If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.YES Then
+               If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    Return ReadyState
                End If
 
                'Check if exist Diag
-               If CType(Presentation, Powerpoint.Presentation).Slides(3).Shapes(2).SmartArt.Nodes.Count = 0 Then
+               If CType(Presentation, Microsoft.Office.Interop.PowerPoint.Presentation).Slides(3).Shapes(2).SmartArt.Nodes.Count = 0 Then
                    jalralorMsgBox.Message = Resources.GetStringValue("General_Message_D")
                    jalralorMsgBox.Title = Resources.GetStringValue("MessageBox_Title_Warning")
                    jalralorMsgBox.Buttons = System.Windows.Forms.MessageBoxButtons.OK
@@ -361,12 +361,12 @@ Friend Class AU2x8415
                    Tracehelp.FinTrace(Me.GetType.ToString, "PreTest", "ShowDialogAndStartAgain")
                    ' An empty diagram gets no score here. The user sees a warning and the step
                    ' returns OKSTARTAGAIN instead of continuing to FinalTasks.
-                   Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OKSTARTAGAIN, jalralorMsgBox)
+                   Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, jalralorMsgBox)
                End If
 
                'FinalTasks
                ReadyState = My.Component.PreTest.FinalTasks(Me.Resources)
-               If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.YES Then
+               If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                    Return ReadyState
                End If
@@ -412,7 +412,7 @@ Friend Class AU2x8415
 
                ' The shape comes from the index found by the tag lookup, not from a fixed
                ' position, so it still resolves if the shapes on slide 3 are reordered.
-               smartArt = CType(presentation, Powerpoint.Presentation).Slides(3).Shapes(oiShapeState.ShapeIndex).SmartArt
+               smartArt = CType(presentation, Microsoft.Office.Interop.PowerPoint.Presentation).Slides(3).Shapes(oiShapeState.ShapeIndex).SmartArt
 
 
                'Check diagram type
@@ -422,7 +422,7 @@ Friend Class AU2x8415
                    Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
                    ' Grading itself succeeded, so ReadyState is YES even when the score is 0. The
                    ' score and message carry the outcome.
-                   Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.YES)
+                   Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                End If
 
                ' Colour is checked only after the layout passes, and the style only after the
@@ -432,14 +432,14 @@ Friend Class AU2x8415
                    result.Score = 0
                    result.Message = Resources.GetStringValue("Html_Response_SRF")
                    Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                   Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.YES)
+                   Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                End If
 
                If smartArt.QuickStyle.Id <> "urn:microsoft.com/office/officeart/2005/8/quickstyle/3d1" Then
                    result.Score = 0
                    result.Message = Resources.GetStringValue("Html_Response_C")
                    Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                   Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.YES)
+                   Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                End If
 
                ' Score 100 is reached only when the layout, colour and quick style Ids all match
@@ -464,7 +464,7 @@ Friend Class AU2x8415
            End Try
            Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
            'Add here code of assigned unit that should be performed after this class code in Test Step
-           Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.YES)
+           Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
        End Function
 
@@ -484,13 +484,13 @@ Friend Class AU2x8415
            Tracehelp.DebutTrace(Me.GetType.ToString, "TestComplete")
            Try
                Dim ReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Resources)
-               If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.YES Then
+               If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    ' On FAIL, files in the working and template folders are closed before the
                    ' application settings are restored. If that close does not return YES, its
                    ' state is returned and the settings are not restored.
-                   If ReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.FAIL Then
+                   If ReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                        Dim closeState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                       If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.YES Then
+                       If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                            Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                            Return closeState
                        End If
@@ -513,7 +513,7 @@ Friend Class AU2x8415
 
                'close other files
                ReadyState = My.Component.TestComplete.CloseOtherFiles(Resources)
-               If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.YES Then
+               If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                    Return ReadyState
                End If
@@ -523,7 +523,7 @@ Friend Class AU2x8415
 
                'Close others files
                ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-               If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.YES Then
+               If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                    Return ReadyState
                End If
@@ -533,7 +533,7 @@ Friend Class AU2x8415
 
                'FinalTasks
                ReadyState = My.Component.TestComplete.FinalTasks(Resources, Paths)
-               If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.YES Then
+               If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                    Return ReadyState
                End If

@@ -74,14 +74,14 @@ Friend Class AU2x8501
 
             ' Early returns skip MyBase.PreInit, so the base is reached only when every check
             ' is Valid.
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Valid Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return ReadyState
             End If
 
             ReadyState = My.Component.PreInit.IsDialogBoxClosed(Resources)
 
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Valid Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return ReadyState
             End If
@@ -94,7 +94,7 @@ Friend Class AU2x8501
             'Recupération des dernières infos de traçage et enregistrement dans le memo
             ReadyState = My.Component.PreInit.FinalTasks(Resources)
 
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Valid Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return ReadyState
             End If
@@ -125,7 +125,7 @@ Friend Class AU2x8501
 
             Dim ReadyState As AssignedUnit.ReadyState = My.Component.Init.CommonTasks(Resources, Me.Paths)
 
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Valid Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Init")
                 Return ReadyState
             End If
@@ -188,7 +188,7 @@ Friend Class AU2x8501
             'Recupération des dernières infos de traçage et enregistrement dans le memo
             Dim ReadyState As AssignedUnit.ReadyState = My.Component.InitComplete.FinalTasks(Resources, Me.Paths)
 
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Valid Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return ReadyState
             End If
@@ -223,7 +223,7 @@ Friend Class AU2x8501
         Dim masterCustomLayout As CustomLayout
         Try
             Dim ReadyState As AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks(Resources)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Valid Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyState
             End If
@@ -231,25 +231,25 @@ Friend Class AU2x8501
             My.Component.ApplicationManager.Activate(False)
 
             ReadyState = My.Component.PreTest.GetPresentation(Resources, Me.Paths, presentation, Resources.GetStringValue("File_DestinationName_1"))
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Valid Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyState
             End If
 
             ReadyState = My.Component.PreTest.IsPresentationActive(Resources, presentation)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Valid Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyState
             End If
 
             ReadyState = My.Component.PreTest.TagOk(Resources, presentation)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Valid Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyState
             End If
 
             ReadyState = My.Component.PreTest.SlidesOk(Resources, presentation, 5)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Valid Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyState
             End If
@@ -261,13 +261,13 @@ Friend Class AU2x8501
             ' CheckMask runs before Test, so a colour applied through the master or layout
             ' sends the learner back with the warning instead of being graded.
             ReadyState = CheckMask(Resources, presentation, masterCustomLayout)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Valid Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyState
             End If
 
             ReadyState = My.Component.PreTest.FinalTasks(Resources)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Valid Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyState
             End If
@@ -315,7 +315,7 @@ Friend Class AU2x8501
                     result.Score = 0
                     result.Message = Resources.GetStringValue("Html_Response_SRF")
                     Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Valid)
+                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
 
 
@@ -323,7 +323,7 @@ Friend Class AU2x8501
                     result.Score = 0
                     result.Message = Resources.GetStringValue("Html_Response_C")
                     Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Valid)
+                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
 
 
@@ -335,7 +335,7 @@ Friend Class AU2x8501
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Valid)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'Vérifie que le background des slides suivants ne sont pas modifiés
@@ -344,13 +344,13 @@ Friend Class AU2x8501
                     result.Score = 0
                     result.Message = Resources.GetStringValue("Html_Response_A")
                     Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Valid)
+                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
                 If presentation.Slides.Item(currentSlide).Background.Fill.ForeColor.RGB <> INITIAL_COLOR Then
                     result.Score = 0
                     result.Message = Resources.GetStringValue("Html_Response_A")
                     Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Valid)
+                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
             Next
 
@@ -368,7 +368,7 @@ Friend Class AU2x8501
         End Try
 
         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Valid)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As AssignedUnit.ReadyState
@@ -381,13 +381,13 @@ Friend Class AU2x8501
         Try
             Dim ReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Resources)
 
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Valid Then
-                If (ReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.InvalidCritical) Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If (ReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko) Then
                     ' On InvalidCritical, all files in the Jalralor folders are closed first.
                     ' If that fails, its state is returned at once and the application
                     ' settings are not restored.
                     Dim result As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Valid Then
+                    If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return result
                     End If
@@ -411,7 +411,7 @@ Friend Class AU2x8501
             ReadyState = My.Component.TestComplete.CloseOtherFiles(Resources)
             ' A failed close of the other files returns before the application settings are
             ' restored and before the Jalralor folders are closed.
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Valid Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return ReadyState
             End If
@@ -420,7 +420,7 @@ Friend Class AU2x8501
             My.Component.TestComplete.RestoreParamApplication(userParameters)
             'Fermeture de tous les documents dans les répertoires [JalralorFiles] et [JalralorPendingFiles]
             ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Valid Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return ReadyState
             End If
@@ -429,7 +429,7 @@ Friend Class AU2x8501
             My.Component.TestComplete.QuitAppForHiddenPresentation()
             'Recupération des dernières infos de traçage et enregistrement dans le memo
             ReadyState = My.Component.TestComplete.FinalTasks(Resources, Paths)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Valid Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return ReadyState
             End If
@@ -484,7 +484,7 @@ Friend Class AU2x8501
             End If
 
             Tracehelp.FinTrace(Me.GetType.ToString, "CheckMask", "OK")
-            Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Valid, msg)
+            Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok, msg)
         Catch appEx As WindowsApplicationException
             Tracehelp.FinTrace(Me.GetType.ToString, "CheckMask")
             Throw

@@ -39,7 +39,7 @@ Friend Class AU2x8502
 	''' calls.
 	''' </summary>
 	Dim shapeCount As Integer
-	Dim customLayout As PowerPoint.CustomLayout = Nothing
+	Dim customLayout As Microsoft.Office.Interop.PowerPoint.CustomLayout = Nothing
 	''' <summary>
 	''' Count returned by tagging custom layout 1 of the first design. It must be paired with
 	''' layout index 1 in PreTest.
@@ -53,7 +53,7 @@ Friend Class AU2x8502
 	''' Set when the copied file is opened in Init. The Finally block of TestComplete clears it
 	''' on every exit path.
 	''' </summary>
-	Dim presentation As PowerPoint.Presentation = Nothing
+	Dim presentation As Microsoft.Office.Interop.PowerPoint.Presentation = Nothing
 
 	Public Overrides ReadOnly Property Guid() As System.Guid
 		Get
@@ -82,14 +82,14 @@ Friend Class AU2x8502
 			'___Control applicatif___
 			'**************************
 			Dim r As Client.Plugin.Base.AssignedUnit.ReadyState
-			r = Component.PreInit.isApplicationInstalled(Me.Resources)
-			If r.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.READY Then
+			r = My.Component.PreInit.isApplicationInstalled(Me.Resources)
+			If r.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
 				Return r
 			End If
 
-			r = Component.PreInit.IsDialogBoxClosed(Me.Resources)
-			If r.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.READY Then
+			r = My.Component.PreInit.IsDialogBoxClosed(Me.Resources)
+			If r.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
 				Return r
 			End If
@@ -97,7 +97,7 @@ Friend Class AU2x8502
 			'***********************************************************************
 			'_____Exécution des tâches communes de la phase PRE-INIT (obligatoires)_
 			'***********************************************************************
-			Component.PreInit.CommonTasks(Me.Resources.ApplicationProcessName, Me.Resources, Me.Paths, Nothing)
+			My.Component.PreInit.CommonTasks(Me.Resources.ApplicationProcessName, Me.Resources, Me.Paths, Nothing)
 
 			'******************************************************
 			'_____Tâches spécifiques au point de vérification_______
@@ -106,13 +106,13 @@ Friend Class AU2x8502
 			'*************************************************************
 			'________________Enregistre les paramètres________________
 			'*************************************************************
-			userParameters = Component.PreInit.SaveParamApplication(Me.Resources)
+			userParameters = My.Component.PreInit.SaveParamApplication(Me.Resources)
 
 			'***********************************************************************
 			'_____Exécution des tâches communes de la phase PRE-INIT (obligatoires)_
 			'***********************************************************************
-			r = Component.PreInit.FinalTasks(Me.Resources)
-			If r.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.READY Then
+			r = My.Component.PreInit.FinalTasks(Me.Resources)
+			If r.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
 				Return r
 			End If
@@ -156,8 +156,8 @@ Friend Class AU2x8502
 			'_____Exécution des tâches communes de la phase INIT_______
 			'***********************************************************
 			Dim r As Client.Plugin.Base.AssignedUnit.ReadyState
-			r = Component.Init.CommonTasks(Me.Resources, Me.Paths)
-			If r.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.READY Then
+			r = My.Component.Init.CommonTasks(Me.Resources, Me.Paths)
+			If r.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "Init")
 				Return r
 			End If
@@ -183,24 +183,24 @@ Friend Class AU2x8502
 			'************************************************************
 
 			'_____Activate l'application à l'initialisation du point_____
-			Component.ApplicationManager.Application.Activate()
+			My.Component.ApplicationManager.Application.Activate()
 
 			' The application is activated before the file is opened. The maximize step below
 			' runs only if openFile returned a presentation.
-			presentation = Component.Init.openFile("File_DestinationName_1", Resources, Paths)
+			presentation = My.Component.Init.openFile("File_DestinationName_1", Resources, Paths)
 
 			'*************************************************************************
 			'______________Maximisation de la fenêtre______________________
 			'*************************************************************************
 			If Not presentation Is Nothing Then
-				Component.ApplicationManager.Application.ActiveWindow.WindowState = PowerPoint.PpWindowState.ppWindowMaximized
+				My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Microsoft.Office.Interop.PowerPoint.PpWindowState.ppWindowMaximized
 			End If
 
 			' Presentation settings are saved only after the working file is open.
 			' TestComplete restores them before that file is closed.
-			Component.Init.SaveParamPresentation(userParameters)
+			My.Component.Init.SaveParamPresentation(userParameters)
 
-			Component.Init.FinalTasks(Me.Resources, Me.Paths, userParameters)
+			My.Component.Init.FinalTasks(Me.Resources, Me.Paths, userParameters)
 
 		Catch ex As WindowsApplicationException
 			Tracehelp.FinTrace(Me.GetType.ToString, "Init")
@@ -233,7 +233,7 @@ Friend Class AU2x8502
 		'*************************************************************
 		Try
 
-			Component.InitComplete.CommonTasks(presentation)
+			My.Component.InitComplete.CommonTasks(presentation)
 
 			'*************************************************************
 			'*_____Tag des shapes pour d'accueil et de fin*____
@@ -242,11 +242,11 @@ Friend Class AU2x8502
 			' Slides are numbered from 1 in the PowerPoint object model. Every slide,
 			' including the first, is tagged.
 			For i = 1 To presentation.Slides.Count
-				Component.InitComplete.TagShapes(presentation, i, False)
+				My.Component.InitComplete.TagShapes(presentation, i, False)
 			Next
 
 			' Met le slide actif à 1
-			Component.InitComplete.ActiveSlide(PowerPoint.PpViewType.ppViewNormal, 1, True)
+			My.Component.InitComplete.ActiveSlide(Microsoft.Office.Interop.PowerPoint.PpViewType.ppViewNormal, 1, True)
 
 			' This count and the two layout counts must be taken before FileSave, so that the
 			' saved working file already holds the tags they describe.
@@ -261,15 +261,15 @@ Friend Class AU2x8502
 
 			' Saving through the ribbon command writes the tags to disk. The checks in PreTest
 			' then compare the candidate's file with this tagged state.
-			Component.ApplicationManager.Application.CommandBars.ExecuteMso("FileSave")
+			My.Component.ApplicationManager.Application.CommandBars.ExecuteMso("FileSave")
 
 			'***********************************************************
 			'_____Exécution des tâches communes de la phase INIT-COMPLETE___
 			'***********************************************************
 			Dim r As Client.Plugin.Base.AssignedUnit.ReadyState
-			r = Component.InitComplete.FinalTasks(Me.Resources, Me.Paths)
+			r = My.Component.InitComplete.FinalTasks(Me.Resources, Me.Paths)
 
-			If r.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.READY Then
+			If r.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
 				Return r
 			End If
@@ -309,8 +309,8 @@ Friend Class AU2x8502
 			'*****pour éviter une erreur en prétest_____
 			'***********************************************************************
 			Dim r As Client.Plugin.Base.AssignedUnit.ReadyState
-			r = Component.PreTest.CommonTasks(Me.Resources)
-			If r.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.READY Then
+			r = My.Component.PreTest.CommonTasks(Me.Resources)
+			If r.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return r
 			End If
@@ -318,22 +318,22 @@ Friend Class AU2x8502
 			'*****************************************
 			'_version classique : application activée_____
 			'*****************************************
-			Component.ApplicationManager.Activate(False)
+			My.Component.ApplicationManager.Activate(False)
 
 			'******************************************************
 			'_____Test de la présence du fichier Presentation_____________
 			'******************************************************
-			r = Component.PreTest.GetPresentation(Me.Resources, Me.Paths, presentation,
+			r = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, presentation,
 												CType(Me.Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
-			If r.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.READY Then
+			If r.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return r
 			End If
 			'******************************************************
 			'_____Test de l'activité du fichier Presentation________
 			'******************************************************
-			r = Component.PreTest.IsPresentationActive(Me.Resources, presentation)
-			If r.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.READY Then
+			r = My.Component.PreTest.IsPresentationActive(Me.Resources, presentation)
+			If r.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return r
 			End If
@@ -341,8 +341,8 @@ Friend Class AU2x8502
 			'*********************************
 			'_____Tagguage des slides_______
 			'**********************************
-			r = Component.PreTest.TagOk(Me.Resources, presentation)
-			If r.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.READY Then
+			r = My.Component.PreTest.TagOk(Me.Resources, presentation)
+			If r.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return r
 			End If
@@ -350,21 +350,21 @@ Friend Class AU2x8502
 			'*********************************
 			'_____Intégrité des slides_______
 			'**********************************
-			r = Component.PreTest.SlidesOk(Me.Resources, presentation, 5)
-			If r.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.READY Then
+			r = My.Component.PreTest.SlidesOk(Me.Resources, presentation, 5)
+			If r.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return r
 			End If
 
 			'if not object coppied or clone in powerpoint 2000, must be object deleted
-			r = Component.PreTest.IsSlideMasterOK(Me.Resources, presentation, shapeCount, 1, customLayout, layout1TagCount, 1)
-			If r.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.READY Then
+			r = My.Component.PreTest.IsSlideMasterOK(Me.Resources, presentation, shapeCount, 1, customLayout, layout1TagCount, 1)
+			If r.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return r
 			End If
 
-			r = Component.PreTest.IsSlideMasterOK(Me.Resources, presentation, shapeCount, 2, customLayout, layout2TagCount, 1)
-			If r.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.READY Then
+			r = My.Component.PreTest.IsSlideMasterOK(Me.Resources, presentation, shapeCount, 2, customLayout, layout2TagCount, 1)
+			If r.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return r
 			End If
@@ -372,8 +372,8 @@ Friend Class AU2x8502
 			'***********************************************************
 			'_____Exécution des tâches communes de la phase PRE-TEST___
 			'***********************************************************
-			r = Component.PreTest.FinalTasks(Me.Resources)
-			If r.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.READY Then
+			r = My.Component.PreTest.FinalTasks(Me.Resources)
+			If r.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return r
 			End If
@@ -412,7 +412,7 @@ Friend Class AU2x8502
 		' result is replaced with a new Result before the Try. The caller never gets back the
 		' object it passed in, even when an exception is thrown.
 		Try
-			Dim customLayouts As PowerPoint.CustomLayouts = presentation.Designs.Item(1).SlideMaster.CustomLayouts
+			Dim customLayouts As Microsoft.Office.Interop.PowerPoint.CustomLayouts = presentation.Designs.Item(1).SlideMaster.CustomLayouts
 
 			'                ________________________________________
 			'                _____Remplissage des blocs____
@@ -425,7 +425,7 @@ Friend Class AU2x8502
 				Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
 				' A failed grade still returns READY. Only exceptions signal that the test
 				' itself could not run.
-				Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.READY)
+				Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 			End If
 
 			' Slides 2 to Count must show a slide number. With a single-slide presentation
@@ -437,7 +437,7 @@ Friend Class AU2x8502
 						result.Score = 0
 						result.Message = CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_SRF")
 						Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-						Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.READY)
+						Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 					End If
 				End With
 			Next i
@@ -450,7 +450,7 @@ Friend Class AU2x8502
 					result.Score = 0
 					result.Message = CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_C")
 					Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-					Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.READY)
+					Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 				End If
 			End With
 			result.Score = 100
@@ -472,7 +472,7 @@ Friend Class AU2x8502
 		'*********Instructions standard de sortie de trace**
 		'***************************************************
 		Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-		Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.READY)
+		Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 	End Function
 
 
@@ -483,37 +483,37 @@ Friend Class AU2x8502
 		Tracehelp.DebutTrace(Me.GetType.ToString, "TestComplete")
 		Try
 			Dim r As Client.Plugin.Base.AssignedUnit.ReadyState
-			r = Component.TestComplete.CommonTasks(Resources)
-			If r.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.READY Then
+			r = My.Component.TestComplete.CommonTasks(Resources)
+			If r.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				' The prerequisites-not-ready case closes the files first. If that close
 				' fails, the method returns without restoring application parameters. On every
 				' other non-READY path, only application parameters are restored before
 				' returning.
-				If r.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.NOT_READY_PREREQUISITES Then
-					r = Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-					If r.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.READY Then
+				If r.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+					r = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+					If r.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 						Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
 						Return r
 					End If
 				End If
 
-				Component.TestComplete.RestoreParamApplication(userParameters)
+				My.Component.TestComplete.RestoreParamApplication(userParameters)
 				Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
 				Return r
 			End If
 
 			' Presentation settings are restored while the working file is still open.
 			' CloseWorkingFile comes after this call.
-			Component.TestComplete.RestoreParamPresentation(userParameters)
+			My.Component.TestComplete.RestoreParamPresentation(userParameters)
 
 			'***************************************************************
 			'_______Fermeture du(des) fichier(s) de travail___________________ 
 			'***************************************************************
-			Component.TestComplete.CloseWorkingFile(Me.Resources, 1)
+			My.Component.TestComplete.CloseWorkingFile(Me.Resources, 1)
 
 			' Fermeture des autres fichiers
-			r = Component.TestComplete.CloseOtherFiles(Me.Resources)
-			If r.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.READY Then
+			r = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
+			If r.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
 				Return r
 			End If
@@ -521,29 +521,29 @@ Friend Class AU2x8502
 			'***************************************************************
 			'_____________________________Restore paramapli__________________ 
 			'***************************************************************
-			Component.TestComplete.RestoreParamApplication(userParameters)
+			My.Component.TestComplete.RestoreParamApplication(userParameters)
 
 			'______________________________________________________________________________________________
 			'______________________________________________________________________________________________
 			'_____Appel de la procédure de fermeture des fichier ouverts dans le répertoire template_______
 			'______________________________________________________________________________________________
 			'______________________________________________________________________________________________
-			r = Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-			If r.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.READY Then
+			r = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+			If r.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
 				Return r
 			End If
 
 			If Not presentation Is Nothing Then
 				' This step is skipped when presentation is already Nothing.
-				Component.TestComplete.QuitAppForHiddenPresentation()
+				My.Component.TestComplete.QuitAppForHiddenPresentation()
 			End If
 
 			'*************************************************************************
 			'_____Efface le fichier et le dossier SAVE_PREF_PATH de %temp%/UserParam_______
 			'*************************************************************************
-			r = Component.TestComplete.FinalTasks(Me.Resources, Me.Paths)
-			If r.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.READY Then
+			r = My.Component.TestComplete.FinalTasks(Me.Resources, Me.Paths)
+			If r.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
 				Return r
 			End If
@@ -574,7 +574,7 @@ Friend Class AU2x8502
 	''' first shape whose "Identite" tag equals tag, and False when none matches or the layout
 	''' has no shapes.
 	''' </summary>
-	Private Shadows Function AreaNOK(ByVal customLayouts As PowerPoint.CustomLayouts, ByVal customLayoutIndex As Integer, ByVal tag As String) As Boolean
+	Private Shadows Function AreaNOK(ByVal customLayouts As Microsoft.Office.Interop.PowerPoint.CustomLayouts, ByVal customLayoutIndex As Integer, ByVal tag As String) As Boolean
 		Tracehelp.DebutTrace(Me.GetType.ToString, "AreaNOK")
 		Dim i As Integer
 		Try
@@ -599,7 +599,7 @@ Friend Class AU2x8502
 	End Function
 
 	' Cette fonction vérifie si on trouve une TEXTBOX_TYPE sur le slide.
-	Private Shadows Function TextBox(ByVal presentation As PowerPoint.Presentation) As Boolean
+	Private Shadows Function TextBox(ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation) As Boolean
 		Dim i As Integer
 		Dim x As Integer
 		Dim objTag As New Tag

@@ -152,7 +152,7 @@ Friend Class AU2x8503
             'création de cFolderInfos avec les chemins de fichiers source et destination
             cFolderInfos = New Client.Plugin.Base.Component.FolderInfos With
                   {.SourceFolder = Paths.SourceFilePath,
-                   .DestinationFolder = Paths.Item(Resources)}
+                   .DestinationFolder = Paths.WorkingFolder(Resources)}
             'ajout d'un fichier dans folderinfos
             cFileInfos = New Client.Plugin.Base.Component.FileInfos(
               CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_SourceName_1"),
@@ -411,7 +411,7 @@ Friend Class AU2x8503
                 ' If that fails, its state is returned and the application parameters are not
                 ' restored.
                 If enuReadyState.ReadyState = 0 Then
-                    enuCloseReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.Item(Resources), Paths.TemplateFolder(Resources), Resources)
+                    enuCloseReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
                     If enuCloseReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return enuCloseReadyState
@@ -447,7 +447,7 @@ Friend Class AU2x8503
 
             My.Component.TestComplete.RestoreParamApplication(userParameters)
 
-            enuReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.Item(Resources), Paths.TemplateFolder(Resources), Resources)
+            enuReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
             If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return enuReadyState

@@ -61,14 +61,14 @@ Friend Class AU2x8504
         Try
             'Test
             Dim returnPreInit As ReadyState = My.Component.PreInit.isApplicationInstalled(MyBase.Resources)
-            If returnPreInit.ReadyState <> ReadyState.EnuReadyState.RS_Ready Then
+            If returnPreInit.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return returnPreInit
             End If
 
             'Test
             returnPreInit = My.Component.PreInit.IsDialogBoxClosed(MyBase.Resources)
-            If returnPreInit.ReadyState <> ReadyState.EnuReadyState.RS_Ready Then
+            If returnPreInit.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return returnPreInit
             End If
@@ -84,7 +84,7 @@ Friend Class AU2x8504
 
             'Exécution des tâches finales
             returnPreInit = My.Component.PreInit.FinalTasks(MyBase.Resources)
-            If returnPreInit.ReadyState <> ReadyState.EnuReadyState.RS_Ready Then
+            If returnPreInit.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return returnPreInit
             End If
@@ -118,7 +118,7 @@ Friend Class AU2x8504
         Try
             'Exécution des tâches communes à toutes les UA2 Office (AU0xxx)
             Dim returnInit As ReadyState = My.Component.Init.CommonTasks(MyBase.Resources, Me.Paths)
-            If returnInit.ReadyState <> ReadyState.EnuReadyState.RS_Ready Then
+            If returnInit.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "Init")
                 Return returnInit
             End If
@@ -190,7 +190,7 @@ Friend Class AU2x8504
 
             'Instruction finale commune à toutes les AU2 de PowerPoint
             Dim returnInitComplete As ReadyState = My.Component.InitComplete.FinalTasks(MyBase.Resources, Me.Paths)
-            If returnInitComplete.ReadyState <> ReadyState.EnuReadyState.RS_Ready Then
+            If returnInitComplete.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return returnInitComplete
             End If
@@ -219,7 +219,7 @@ Friend Class AU2x8504
 
             'Eléments communs à toutes les UA2 Office
             Dim returnPreTest As ReadyState = My.Component.PreTest.CommonTasks(MyBase.Resources)
-            If returnPreTest.ReadyState <> ReadyState.EnuReadyState.RS_Ready Then
+            If returnPreTest.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnPreTest
             End If
@@ -229,14 +229,14 @@ Friend Class AU2x8504
 
             'Récupération de la présentation de test.
             returnPreTest = My.Component.PreTest.GetPresentation(MyBase.Resources, Me.Paths, Me.presentation, MyBase.Resources.GetStringValue("File_DestinationName_1"))
-            If returnPreTest.ReadyState <> ReadyState.EnuReadyState.RS_Ready Then
+            If returnPreTest.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnPreTest
             End If
 
             'Vérification que le fichier de test soit ouvert au premier plan 
             returnPreTest = My.Component.PreTest.IsPresentationActive(MyBase.Resources, presentation)
-            If returnPreTest.ReadyState <> ReadyState.EnuReadyState.RS_Ready Then
+            If returnPreTest.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnPreTest
             End If
@@ -244,20 +244,20 @@ Friend Class AU2x8504
             'Vérificaiton des objet du fichier de test
             'Vérification présence du texte 
             returnPreTest = My.Component.PreTest.TagOk(MyBase.Resources, Me.presentation)
-            If returnPreTest.ReadyState <> ReadyState.EnuReadyState.RS_Ready Then
+            If returnPreTest.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnPreTest
             End If
 
             returnPreTest = My.Component.PreTest.SlidesOk(MyBase.Resources, Me.presentation, 5)
-            If returnPreTest.ReadyState <> ReadyState.EnuReadyState.RS_Ready Then
+            If returnPreTest.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnPreTest
             End If
 
             'Tache finale du prétest
             returnPreTest = My.Component.PreTest.FinalTasks(MyBase.Resources)
-            If returnPreTest.ReadyState <> ReadyState.EnuReadyState.RS_Ready Then
+            If returnPreTest.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnPreTest
             End If
@@ -314,7 +314,7 @@ Friend Class AU2x8504
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
                 ' A wrong answer is a scoring outcome, not an error. It returns RS_Ready with
                 ' score 0 so the host shows the message rather than treating the phase as failed.
-                Return New ReadyState(ReadyState.EnuReadyState.RS_Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             '---- 2 - test mode Outline ----
@@ -328,7 +328,7 @@ Friend Class AU2x8504
                 result.Score = 0
                 result.Message = MyBase.Resources.GetStringValue("Html_Response_B").Replace("#1", ROne)
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New ReadyState(ReadyState.EnuReadyState.RS_Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
             '---- 3 - test mode diapositive ----
 
@@ -340,7 +340,7 @@ Friend Class AU2x8504
                 result.Score = 0
                 result.Message = MyBase.Resources.GetStringValue("Html_Response_SRF")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New ReadyState(ReadyState.EnuReadyState.RS_Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             '---- 4 - test Trieuse ----
@@ -368,7 +368,7 @@ Friend Class AU2x8504
                 result.Score = 0
                 result.Message = MyBase.Resources.GetStringValue("Html_Response_B").Replace("#1", ROne)
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New ReadyState(ReadyState.EnuReadyState.RS_Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             Else
                 ' Affichage du score
                 result.Score = 100
@@ -395,7 +395,7 @@ Friend Class AU2x8504
         ' Reached only through the success branch, after score 100 and the well-done message have
         ' been set.
         Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New ReadyState(ReadyState.EnuReadyState.RS_Ready)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
     End Function
 #End Region
@@ -410,17 +410,17 @@ Friend Class AU2x8504
             Dim returnTestComplete As ReadyState = My.Component.TestComplete.CommonTasks(MyBase.Resources)
 
             'Arrêt si erreur
-            If returnTestComplete.ReadyState <> ReadyState.EnuReadyState.RS_Ready Then
+            If returnTestComplete.ReadyState <> ReadyState.EnuReadyState.Ok Then
 
                 ' fermeture des fichiers en mode caché 
-                If returnTestComplete.ReadyState = ReadyState.EnuReadyState.RS_Warning Then
+                If returnTestComplete.ReadyState = ReadyState.EnuReadyState.Ko Then
                     ' Files left open in the working and template folders are closed only when the
                     ' common checks return a warning. Any other non-ready state goes straight to
                     ' restoring the application settings.
                     Dim returnTestComplete2 As ReadyState
                     returnTestComplete2 = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(MyBase.Resources), Me.Paths.TemplateFolder(MyBase.Resources), MyBase.Resources)
                     ' vérification de la bonne execution de l'instruction 
-                    If returnTestComplete2.ReadyState <> ReadyState.EnuReadyState.RS_Ready Then
+                    If returnTestComplete2.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return returnTestComplete2
                     End If
@@ -442,7 +442,7 @@ Friend Class AU2x8504
 
             'fermer les documents sans enregistrer 
             returnTestComplete = My.Component.TestComplete.CloseOtherFiles(MyBase.Resources)
-            If returnTestComplete.ReadyState <> ReadyState.EnuReadyState.RS_Ready Then
+            If returnTestComplete.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return returnTestComplete
             End If
@@ -452,7 +452,7 @@ Friend Class AU2x8504
 
             'fermer les documents en mode caché dans le dossier file activité
             returnTestComplete = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(MyBase.Resources), Me.Paths.TemplateFolder(MyBase.Resources), MyBase.Resources)
-            If returnTestComplete.ReadyState <> ReadyState.EnuReadyState.RS_Ready Then
+            If returnTestComplete.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return returnTestComplete
             End If
@@ -462,7 +462,7 @@ Friend Class AU2x8504
 
             'Exécution des tâches propres à cette Assigned Unit
             returnTestComplete = My.Component.TestComplete.FinalTasks(MyBase.Resources, Me.Paths)
-            If returnTestComplete.ReadyState <> ReadyState.EnuReadyState.RS_Ready Then
+            If returnTestComplete.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return returnTestComplete
             End If

@@ -34,13 +34,13 @@ Class AU2x8506
       Dim oReadyState As ReadyState
 
       oReadyState = My.Component.PreInit.isApplicationInstalled(Resources)
-      If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+      If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
         Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
         Return oReadyState
       End If
 
       oReadyState = My.Component.PreInit.IsDialogBoxClosed(Resources)
-      If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+      If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
         Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
         Return oReadyState
       End If
@@ -52,7 +52,7 @@ Class AU2x8506
       userParameters = My.Component.PreInit.SaveParamApplication(Resources)
 
       oReadyState = My.Component.PreInit.FinalTasks(Resources)
-      If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+      If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
         Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
         Return oReadyState
       End If
@@ -82,7 +82,7 @@ Class AU2x8506
       Dim oReadyState As ReadyState
 
       oReadyState = My.Component.Init.CommonTasks(Resources, Paths)
-      If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+      If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
         Tracehelp.FinTrace(Me.GetType.ToString, "Init")
         Return oReadyState
       End If
@@ -159,7 +159,7 @@ Class AU2x8506
 
       'Vérifie les résultats des fonctions éxécutées dans la fonction InitComplete
       oReadyState = My.Component.InitComplete.FinalTasks(Resources, Paths)
-      If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+      If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
         Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
         Return oReadyState
       End If
@@ -188,7 +188,7 @@ Class AU2x8506
       Dim oReadyState As ReadyState
 
       oReadyState = My.Component.PreTest.CommonTasks(Resources)
-      If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+      If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
         Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return oReadyState
       End If
@@ -198,32 +198,32 @@ Class AU2x8506
       My.Component.ApplicationManager.Activate(False)
 
       oReadyState = My.Component.PreTest.GetPresentation(Resources, Paths, presentation, Resources.GetStringValue("File_DestinationName_1"))
-      If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+      If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
         Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return oReadyState
       End If
 
       oReadyState = My.Component.PreTest.IsPresentationActive(Resources, presentation)
-      If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+      If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
         Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return oReadyState
       End If
 
       oReadyState = My.Component.PreTest.TagOk(Resources, presentation)
-      If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+      If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
         Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return oReadyState
       End If
 
       oReadyState = My.Component.PreTest.SlidesOk(Resources, presentation, 5)
-      If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+      If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
         Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return oReadyState
       End If
 
       ' Test indexes Designs(2), so this design count check must run before grading.
       oReadyState = My.Component.PreTest.NumberDesignsOk(Resources, presentation, 2)
-      If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+      If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
         Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return oReadyState
       End If
@@ -231,7 +231,7 @@ Class AU2x8506
       ' shapeCount is the value stored by InitComplete on this same instance. It stays 0 if
       ' InitComplete never ran.
       oReadyState = My.Component.PreTest.TagShapesDesignsOk(Resources, presentation, shapeCount)
-      If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+      If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
         Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return oReadyState
       End If
@@ -239,13 +239,13 @@ Class AU2x8506
       ' The 0, 0 arguments mirror those given to TagDesignLayoutSM in InitComplete. Change both
       ' together.
       oReadyState = My.Component.PreTest.TagDesignsLayoutSMOk(Resources, presentation, 0, 0)
-      If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+      If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
         Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return oReadyState
       End If
 
       oReadyState = My.Component.PreTest.FinalTasks(Resources)
-      If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+      If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
         Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return oReadyState
       End If
@@ -285,7 +285,7 @@ Class AU2x8506
         result.Score = 0
         result.Message = Resources.GetStringValue("Html_Response_A")
         Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-        Return New ReadyState(ReadyState.EnuReadyState.Ready)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
       End If
 
       ' Vérifie que d'autres objets graphiques auraient été ajoutés
@@ -295,7 +295,7 @@ Class AU2x8506
         result.Score = 0
         result.Message = Resources.GetStringValue("Html_Response_C")
         Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-        Return New ReadyState(ReadyState.EnuReadyState.Ready)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
       End If
 
       ' Vérifie que la mise en page 732656 n'a bien est supprimé , cad seulement la formme SDF
@@ -304,7 +304,7 @@ Class AU2x8506
         result.Score = 0
         result.Message = Resources.GetStringValue("Html_Response_SRF")
         Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-        Return New ReadyState(ReadyState.EnuReadyState.Ready)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
       End If
 
       ' Vérifie qu'un seul objet graphique a bien été supprimé dans la mise en page
@@ -314,7 +314,7 @@ Class AU2x8506
         result.Score = 0
         result.Message = Resources.GetStringValue("Html_Response_D")
         Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
-        Return New ReadyState(ReadyState.EnuReadyState.Ready)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
       End If
 
       ' Vérifie qu'un objet image a bien été inséré à la place de la forme
@@ -324,7 +324,7 @@ Class AU2x8506
         result.Score = 0
         result.Message = Resources.GetStringValue("Html_Response_E")
         Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_E")
-        Return New ReadyState(ReadyState.EnuReadyState.Ready)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
       Else
         ' Vérifie que ce n'est pas un clipart
         If oNewShape.Name.ToLower.StartsWith("ClipArt Placeholder".ToLower) = True Then
@@ -333,7 +333,7 @@ Class AU2x8506
           result.Score = 0
           result.Message = Resources.GetStringValue("Html_Response_F")
           Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_F")
-          Return New ReadyState(ReadyState.EnuReadyState.Ready)
+          Return New ReadyState(ReadyState.EnuReadyState.Ok)
         Else
           ' This is the only path that gives score 100.
           result.Score = 100
@@ -354,7 +354,7 @@ Class AU2x8506
       oNewShape = Nothing
     End Try
     Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-    Return New ReadyState(ReadyState.EnuReadyState.Ready)
+    Return New ReadyState(ReadyState.EnuReadyState.Ok)
   End Function
 
   Public Overrides Function TestComplete() As ReadyState
@@ -369,11 +369,11 @@ Class AU2x8506
       ' When the common tasks are not Ready, files are closed only for NotTreated. Application
       ' settings are then restored and the non-Ready state is returned. Presentation settings
       ' are not restored on this path.
-      If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
-        If oReadyState.ReadyState = ReadyState.EnuReadyState.NotTreated Then
+      If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
+        If oReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
           ' On ferme tous les classeurs ouvert sur le client JALRALOR
           oReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-          If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+          If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
             Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Return oReadyState
           End If
@@ -393,7 +393,7 @@ Class AU2x8506
       ' Presentation settings were restored above while the working file was still open. The
       ' result of CloseWorkingFile is not checked.
       oReadyState = My.Component.TestComplete.CloseOtherFiles(Resources)
-      If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+      If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return oReadyState
       End If
@@ -402,7 +402,7 @@ Class AU2x8506
       My.Component.TestComplete.RestoreParamApplication(userParameters)
 
       oReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-      If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+      If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return oReadyState
       End If
@@ -411,7 +411,7 @@ Class AU2x8506
       My.Component.TestComplete.QuitAppForHiddenPresentation()
 
       oReadyState = My.Component.TestComplete.FinalTasks(Resources, Paths)
-      If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+      If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return oReadyState
       End If

@@ -4,7 +4,6 @@ Imports TelbeFen.Mediaplus.Client.Plugin.Base
 Imports TelbeFen.Mediaplus.Client.Plugin.Interfaces
 Imports TelbeFen.Common.Exceptions
 Imports TelbeFen.Mediaplus.Components.Office.V2016.Powerpoint.AssignedUnits.Tools
-Imports Interop = Microsoft.Office.Interop
 
 'Gestion de l'UD en cours (source : UD_Exercice pas à pas)
 'reprise des méthodes standard
@@ -27,7 +26,7 @@ Friend Class AU2x8507
     ''' presentation is set by Init and may be Nothing if openFile returns nothing. Test
     ''' dereferences it without a check.
     ''' </summary>
-    Private presentation As Interop.PowerPoint.Presentation = Nothing
+    Private presentation As Microsoft.Office.Interop.PowerPoint.Presentation = Nothing
     ''' <summary>
     ''' This is the transparency Test expects on the second master's background, as a fraction
     ''' where 0.8 means 80 %.
@@ -60,14 +59,14 @@ Friend Class AU2x8507
         Try
             'Vérifie si l'application est installée, récupère son chemin et initialise la classe ApplicationManager
             Dim oRs As AssignedUnit.ReadyState = My.Component.PreInit.isApplicationInstalled(Resources)
-            If oRs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If oRs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return oRs
             End If
 
             'Vérifie si aucune boîte de dialogue n'est ouverte
             oRs = My.Component.PreInit.IsDialogBoxClosed(Resources)
-            If oRs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If oRs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return oRs
             End If
@@ -80,7 +79,7 @@ Friend Class AU2x8507
 
             'Tâches finales de la pré-initialisation
             oRs = My.Component.PreInit.FinalTasks(Resources)
-            If oRs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If oRs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return oRs
             End If
@@ -114,32 +113,32 @@ Friend Class AU2x8507
     ''' </summary>
     Public Overrides Function Init() As AssignedUnit.ReadyState
         Tracehelp.DebutTrace(Me.GetType.ToString, "Init")
-        Dim infosListItem As Component.FileInfos
+        Dim infosListItem As Client.Plugin.Base.Component.FileInfos
         Try
             'Copie des fichiers
             Dim oRs As AssignedUnit.ReadyState = My.Component.Init.CommonTasks(Resources, Paths)
-            If oRs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If oRs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "Init")
                 Return oRs
             End If
 
             'Copie des fichiers dans le dossier de travail
-            Dim oFolderInfos As New Component.FolderInfos With { _
+            Dim oFolderInfos As New Client.Plugin.Base.Component.FolderInfos With { _
             .SourceFolder = Paths.SourceFilePath, _
             .DestinationFolder = Paths(Resources) _
             }
 
-            infosListItem = New Component.FileInfos( _
+            infosListItem = New Client.Plugin.Base.Component.FileInfos( _
                 CType(Resources, V1.ResourceManager).GetStringValue("File_SourceName_1"), _
                 CType(Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
             oFolderInfos.FileInfosList.Add(infosListItem)
 
-            infosListItem = New Component.FileInfos( _
+            infosListItem = New Client.Plugin.Base.Component.FileInfos( _
                 CType(Resources, V1.ResourceManager).GetStringValue("File_SourceName_2"), _
                 CType(Resources, V1.ResourceManager).GetStringValue("File_DestinationName_2"))
             oFolderInfos.FileInfosList.Add(infosListItem)
 
-            Component.FileSystem.FileCopy(oFolderInfos, False)
+            Client.Plugin.Base.Component.FileSystem.FileCopy(oFolderInfos, False)
 
             'Ouverture ou création du fichier à traiter
             My.Component.ApplicationManager.Application.Activate()
@@ -149,7 +148,7 @@ Friend Class AU2x8507
             presentation = My.Component.Init.openFile("File_DestinationName_1", Resources, Paths)
             ' The window is maximized only when a presentation was actually opened.
             If Not IsNothing(presentation) Then
-                My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Interop.PowerPoint.PpWindowState.ppWindowMaximized
+                My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Microsoft.Office.Interop.PowerPoint.PpWindowState.ppWindowMaximized
             End If
 
             'Sauvegarde des paramètres de la présentation
@@ -206,7 +205,7 @@ Friend Class AU2x8507
             My.Component.ApplicationManager.Application.CommandBars.ExecuteMso("FileSave")
             'Tâches finales de l'InitComplete
             Dim oRs As AssignedUnit.ReadyState = My.Component.InitComplete.FinalTasks(Resources, Paths)
-            If oRs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If oRs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return oRs
             End If
@@ -252,7 +251,7 @@ Friend Class AU2x8507
         Try
             'Effectue les opérations communes à toutes les phases pré-test
             Dim oRs As AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks(Resources)
-            If oRs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If oRs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oRs
             End If
@@ -262,49 +261,49 @@ Friend Class AU2x8507
 
             'Contrôle que la présentation ouverte via le Init est prête à continuer sa mise en forme
             oRs = My.Component.PreTest.GetPresentation(Resources, Paths, presentation, CType(Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
-            If oRs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If oRs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oRs
             End If
 
             'Contrôle que la présentation est active. sinon la rend active
             oRs = My.Component.PreTest.IsPresentationActive(Resources, presentation)
-            If oRs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If oRs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oRs
             End If
 
             'Vérifie que le <jalralor-ud> est bien présent
             oRs = My.Component.PreTest.TagOk(Resources, presentation)
-            If oRs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If oRs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oRs
             End If
 
             'Vérifie que le nombre de slides est inchangé
             oRs = My.Component.PreTest.SlidesOk(Resources, presentation, 5)
-            If oRs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If oRs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oRs
             End If
 
             'Vérifie que le nombre de Modèles est le même (est égal à 2)
             oRs = My.Component.PreTest.NumberDesignsOk(Resources, presentation, 2)
-            If oRs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If oRs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oRs
             End If
 
             'Vérifie que les shapes son toujours Thème et que le auci jalralor-ud n'a été rajouté
             oRs = My.Component.PreTest.TagShapesDesignsOk(Resources, presentation, shapeCount)
-            If oRs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If oRs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oRs
             End If
 
             'Tâches finales du pré-test
             oRs = My.Component.PreTest.FinalTasks(Resources)
-            If oRs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If oRs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oRs
             End If
@@ -343,7 +342,7 @@ Friend Class AU2x8507
     ''' other way.
     ''' </summary>
     Public Overrides Function Test(ByRef result As Interfaces.AssignedUnit.Result) As AssignedUnit.ReadyState
-        Dim oCommon As New Common
+        Dim oCommon As New Tools.Common
         Tracehelp.DebutTrace(Me.GetType.ToString, "Test")
         ' result is ByRef and is replaced before the Try, so the caller always holds a fresh
         ' Result, even when an exception is thrown.
@@ -354,7 +353,7 @@ Friend Class AU2x8507
                 result.Score = 0
                 result.Message = CType(Resources, V1.ResourceManager).GetStringValue("Html_Response_C")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyOk)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
 
@@ -363,14 +362,14 @@ Friend Class AU2x8507
                 result.Score = 0
                 result.Message = CType(Resources, V1.ResourceManager).GetStringValue("Html_Response_SRF")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyOk)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             'Vérifier la transparence
             If Not presentation.Designs(2).SlideMaster.Background.Fill.Transparency = TRANSPARENCY Then
                 result.Score = 0
                 result.Message = CType(Resources, V1.ResourceManager).GetStringValue("Html_Response_B")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyOk)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             End If
 
@@ -379,7 +378,7 @@ Friend Class AU2x8507
                 result.Score = 0
                 result.Message = CType(Resources, V1.ResourceManager).GetStringValue("Html_Response_D")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyOk)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             ' This is reached only when all four background checks pass.
             result.Score = 100
@@ -397,7 +396,7 @@ Friend Class AU2x8507
         End Try
 
         Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyOk)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 #End Region
 
@@ -421,10 +420,10 @@ Friend Class AU2x8507
             ' ReadyKo. Application settings are restored in both cases, unless closing files
             ' fails, in which case the method returns before restoring them.
             Dim oRs As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Resources)
-            If oRs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
-                If oRs.ReadyState = AssignedUnit.ReadyState.EnuReadyState.ReadyKo Then
+            If oRs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If oRs.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim oRsClose As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If oRsClose.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+                    If oRsClose.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return oRsClose
                     End If
@@ -443,7 +442,7 @@ Friend Class AU2x8507
             My.Component.TestComplete.CloseWorkingFile(Resources, 1)
 
             oRs = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If oRs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If oRs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return oRs
             End If
@@ -453,7 +452,7 @@ Friend Class AU2x8507
             ' This runs after application settings are restored, and its failure returns
             ' without running FinalTasks.
             oRs = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-            If oRs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If oRs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return oRs
             End If
@@ -462,7 +461,7 @@ Friend Class AU2x8507
             My.Component.TestComplete.QuitAppForHiddenPresentation()
 
             oRs = My.Component.TestComplete.FinalTasks(Resources, Paths)
-            If oRs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If oRs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return oRs
             End If

@@ -70,7 +70,7 @@ Friend Class AU2x8508
 
             _readyState = My.Component.PreInit.isApplicationInstalled(Me.Resources)
             Select Case _readyState.ReadyState
-                Case ReadyState.EnuReadyState.Successfully
+                Case ReadyState.EnuReadyState.Ok
                 Case Else
                     Tracehelp.FinTrace(Me.GetType.ToString(), "PreInit")
                     Return _readyState
@@ -78,7 +78,7 @@ Friend Class AU2x8508
 
             _readyState = My.Component.PreInit.IsDialogBoxClosed(Me.Resources)
             Select Case _readyState.ReadyState
-                Case ReadyState.EnuReadyState.Successfully
+                Case ReadyState.EnuReadyState.Ok
                 Case Else
                     Tracehelp.FinTrace(Me.GetType.ToString(), "PreInit")
                     Return _readyState
@@ -95,7 +95,7 @@ Friend Class AU2x8508
             ' TestComplete.
             _readyState = My.Component.PreInit.FinalTasks(Me.Resources)
             Select Case _readyState.ReadyState
-                Case ReadyState.EnuReadyState.Successfully
+                Case ReadyState.EnuReadyState.Ok
                 Case Else
                     Tracehelp.FinTrace(Me.GetType.ToString(), "PreInit")
                     Return _readyState
@@ -137,7 +137,7 @@ Friend Class AU2x8508
 
             _readyState = My.Component.Init.CommonTasks(Me.Resources, Me.Paths)
             Select Case _readyState.ReadyState
-                Case ReadyState.EnuReadyState.Successfully
+                Case ReadyState.EnuReadyState.Ok
                 Case Else
                     Tracehelp.FinTrace(Me.GetType.ToString(), "Init")
                     Return _readyState
@@ -146,7 +146,7 @@ Friend Class AU2x8508
             ' *** Copie des fichiers dans les répertoires propres à l'application ***
 
             Dim copyFolderInfos As New FolderInfos With {
-                .SourceFolder = Me.Paths.SourceFilePath, .DestinationFolder = Me.Paths.WorkingFilePath(Me.Resources)}
+                .SourceFolder = Me.Paths.SourceFilePath, .DestinationFolder = Me.Paths.WorkingFolder(Me.Resources)}
             destinationFileInfos = New FileInfos(Me.Resources.GetStringValue(Tools.enuString.File_SourceName_1.ToString), Me.Resources.GetStringValue(Tools.enuString.File_DestinationName_1.ToString))
             copyFolderInfos.FileInfosList.Add(destinationFileInfos)
             TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileSystem.FileCopy(copyFolderInfos, False)
@@ -220,7 +220,7 @@ Friend Class AU2x8508
 
             _readyState = My.Component.InitComplete.FinalTasks(Me.Resources, Me.Paths)
             Select Case _readyState.ReadyState
-                Case ReadyState.EnuReadyState.Successfully
+                Case ReadyState.EnuReadyState.Ok
                 Case Else
                     Tracehelp.FinTrace(Me.GetType.ToString(), "InitComplete")
                     Return _readyState
@@ -262,7 +262,7 @@ Friend Class AU2x8508
             ' run on a presentation that failed an earlier one.
             _readyState = My.Component.PreTest.CommonTasks(Me.Resources)
             Select Case _readyState.ReadyState
-                Case ReadyState.EnuReadyState.Successfully
+                Case ReadyState.EnuReadyState.Ok
                 Case Else
                     Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                     Return _readyState
@@ -273,7 +273,7 @@ Friend Class AU2x8508
             '*** Récupération de la présentation ***'
             _readyState = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, Me.currentPresentation, Resources.GetStringValue(Tools.enuString.File_DestinationName_1.ToString))
             Select Case _readyState.ReadyState
-                Case ReadyState.EnuReadyState.Successfully
+                Case ReadyState.EnuReadyState.Ok
                 Case Else
                     Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                     Return _readyState
@@ -281,7 +281,7 @@ Friend Class AU2x8508
 
             _readyState = My.Component.PreTest.IsPresentationActive(Me.Resources, Me.currentPresentation)
             Select Case _readyState.ReadyState
-                Case ReadyState.EnuReadyState.Successfully
+                Case ReadyState.EnuReadyState.Ok
                 Case Else
                     Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                     Return _readyState
@@ -290,7 +290,7 @@ Friend Class AU2x8508
             '*** Vérification de la mise en place des macros pour utilisateurs trop avancés ***'
             _readyState = My.Component.PreTest.TagOk(Me.Resources, Me.currentPresentation)
             Select Case _readyState.ReadyState
-                Case ReadyState.EnuReadyState.Successfully
+                Case ReadyState.EnuReadyState.Ok
                 Case Else
                     Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                     Return _readyState
@@ -299,7 +299,7 @@ Friend Class AU2x8508
             ' Test reads slides 1 to 5 by index, and this check with 5 runs before it.
             _readyState = My.Component.PreTest.SlidesOk(Me.Resources, Me.currentPresentation, 5)
             Select Case _readyState.ReadyState
-                Case ReadyState.EnuReadyState.Successfully
+                Case ReadyState.EnuReadyState.Ok
                 Case Else
                     Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                     Return _readyState
@@ -307,7 +307,7 @@ Friend Class AU2x8508
 
             _readyState = My.Component.PreTest.hasDesignName(Me.Resources, Me.currentPresentation, Resources.GetStringValue(Tools.enuString.Var_SlideMasterFinal.ToString), index)
             Select Case _readyState.ReadyState
-                Case ReadyState.EnuReadyState.Successfully
+                Case ReadyState.EnuReadyState.Ok
                 Case Else
                     Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                     Return _readyState
@@ -318,7 +318,7 @@ Friend Class AU2x8508
             ' InitComplete handed to TagDesignLayoutSM. These three steps must stay in this order.
             _readyState = My.Component.PreTest.TagDesignsLayoutSMOk(Me.Resources, Me.currentPresentation, index, Me.numberLayoutInitial)
             Select Case _readyState.ReadyState
-                Case ReadyState.EnuReadyState.Successfully
+                Case ReadyState.EnuReadyState.Ok
                 Case Else
                     Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                     Return _readyState
@@ -327,7 +327,7 @@ Friend Class AU2x8508
 
             _readyState = My.Component.PreTest.FinalTasks(Me.Resources)
             Select Case _readyState.ReadyState
-                Case ReadyState.EnuReadyState.Successfully
+                Case ReadyState.EnuReadyState.Ok
                 Case Else
                     Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                     Return _readyState
@@ -376,7 +376,7 @@ Friend Class AU2x8508
                     result.Score = 0
                     result.Message = Me.Resources.GetStringValue(enuString.Html_Response_SRF.ToString)
                     Tracehelp.FinTrace(Me.GetType.ToString(), "Test", enuString.Html_Response_SRF.ToString)
-                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Successfully)
+                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
             Next index
 
@@ -385,7 +385,7 @@ Friend Class AU2x8508
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue(enuString.Html_Response_B.ToString)
                 Tracehelp.FinTrace(Me.GetType.ToString(), "Test", Tools.enuString.Html_Response_B.ToString)
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Successfully)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'Slides vides
@@ -394,7 +394,7 @@ Friend Class AU2x8508
                     result.Score = 0
                     result.Message = Me.Resources.GetStringValue(Tools.enuString.Html_Response_C.ToString)
                     Tracehelp.FinTrace(Me.GetType.ToString(), "Test", Tools.enuString.Html_Response_C.ToString)
-                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Successfully)
+                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
             Next index
 
@@ -418,7 +418,7 @@ Friend Class AU2x8508
 
         Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Ok")
 
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Successfully)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -433,17 +433,17 @@ Friend Class AU2x8508
 
             Dim _readyState As ReadyState = My.Component.TestComplete.CommonTasks(Me.Resources)
             Select Case _readyState.ReadyState
-                Case ReadyState.EnuReadyState.Successfully
+                Case ReadyState.EnuReadyState.Ok
                 Case Else
                     ' On a User_error, files left open in the working and template folders are
                     ' closed first. On any other failure, application settings are still restored
                     ' before returning. If that close fails, the method returns before the
                     ' restore.
-                    If _readyState.ReadyState = ReadyState.EnuReadyState.User_error Then
+                    If _readyState.ReadyState = ReadyState.EnuReadyState.Ko Then
                         'S'il existe un document JalralorPres
-                        Dim closeReadyState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFilePath(Resources), Me.Paths.TemplateFolder(Resources), Resources)
+                        Dim closeReadyState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Resources), Me.Paths.TemplateFolder(Resources), Resources)
                         Select Case closeReadyState.ReadyState
-                            Case ReadyState.EnuReadyState.Successfully
+                            Case ReadyState.EnuReadyState.Ok
                             Case Else
                                 Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                                 Return closeReadyState
@@ -461,15 +461,15 @@ Friend Class AU2x8508
             My.Component.TestComplete.CloseWorkingFile(Me.Resources, 1)
             _readyState = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
             Select Case _readyState.ReadyState
-                Case ReadyState.EnuReadyState.Successfully
+                Case ReadyState.EnuReadyState.Ok
                 Case Else
                     Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                     Return _readyState
             End Select
             My.Component.TestComplete.RestoreParamApplication(Me.savedUserParameters)
-            _readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFilePath(Resources), Me.Paths.TemplateFolder(Resources), Resources)
+            _readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Resources), Me.Paths.TemplateFolder(Resources), Resources)
             Select Case _readyState.ReadyState
-                Case ReadyState.EnuReadyState.Successfully
+                Case ReadyState.EnuReadyState.Ok
                 Case Else
                     Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                     Return _readyState
@@ -477,7 +477,7 @@ Friend Class AU2x8508
             My.Component.TestComplete.QuitAppForHiddenPresentation()
             _readyState = My.Component.TestComplete.FinalTasks(Me.Resources, Me.Paths)
             Select Case _readyState.ReadyState
-                Case ReadyState.EnuReadyState.Successfully
+                Case ReadyState.EnuReadyState.Ok
                 Case Else
                     Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                     Return _readyState

@@ -81,7 +81,7 @@ Class AU2x8511
         Try
             ' Vérifie que l’application PowerPoint est installée ou non
             Dim oReadyState As ReadyState = My.Component.PreInit.isApplicationInstalled(Me.Resources)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Init_Ok Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
 
                 ' Every return path ends the trace first, so each DebutTrace is matched by a
                 ' FinTrace.
@@ -91,7 +91,7 @@ Class AU2x8511
 
             ' Vérifie si une boite de dialogue n’est pas déjà ouverte
             oReadyState = My.Component.PreInit.IsDialogBoxClosed(Me.Resources)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Init_Ok Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType.ToString, NameOf(PreInit))
                 Return oReadyState
@@ -106,7 +106,7 @@ Class AU2x8511
             ' userParameters is set only once the install and dialog checks have passed; an
             ' early return above leaves it Nothing for Init and TestComplete.
             oReadyState = My.Component.PreInit.FinalTasks(Me.Resources)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Init_Ok Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, NameOf(PreInit))
                 Return oReadyState
             End If
@@ -155,7 +155,7 @@ Class AU2x8511
         Try
             ' Tâches communes
             Dim oReadyState As ReadyState = My.Component.Init.CommonTasks(Me.Resources, Me.Paths)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Init_Ok Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, NameOf(Init))
                 Return oReadyState
             End If
@@ -279,7 +279,7 @@ Class AU2x8511
             My.Component.ApplicationManager.Application.CommandBars.ExecuteMso("FileSave")
 
             Dim oReadyState As ReadyState = My.Component.InitComplete.FinalTasks(Me.Resources, Me.Paths)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Init_Ok Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, NameOf(InitComplete))
                 Return oReadyState
             End If
@@ -323,7 +323,7 @@ Class AU2x8511
         Try
 
             Dim oReadyState As ReadyState = My.Component.PreTest.CommonTasks(Me.Resources)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Init_Ok Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, NameOf(PreTest))
                 Return oReadyState
             End If
@@ -334,26 +334,26 @@ Class AU2x8511
             ' The working file is located again by File_DestinationName_1, the same name used
             ' to open it in Init.
             oReadyState = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, Me.presentation, CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Init_Ok Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, NameOf(PreTest))
                 Return oReadyState
             End If
 
             oReadyState = My.Component.PreTest.IsPresentationActive(Me.Resources, Me.presentation)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Init_Ok Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, NameOf(PreTest))
                 Return oReadyState
             End If
 
             ' Vérifie la présence des tags
             oReadyState = My.Component.PreTest.TagOk(Me.Resources, Me.presentation)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Init_Ok Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, NameOf(PreTest))
                 Return oReadyState
             End If
 
             oReadyState = My.Component.PreTest.FinalTasks(Me.Resources)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Init_Ok Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, NameOf(PreTest))
                 Return oReadyState
             End If
@@ -417,7 +417,7 @@ Class AU2x8511
                 Tracehelp.FinTrace(Me.GetType.ToString, NameOf(Test), "Html_Response_SRF")
                 ' A wrong answer still returns Init_Ok: the failure is carried by Score 0 and
                 ' the message, not by the phase state.
-                Return New ReadyState(ReadyState.EnuReadyState.Init_Ok)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' Teste si la première slide de File_2 est préservée
@@ -428,7 +428,7 @@ Class AU2x8511
                 result.Message = Me.Resources.GetStringValue("Html_Response_B")
 
                 Tracehelp.FinTrace(Me.GetType.ToString, NameOf(Test), "Html_Response_B")
-                Return New ReadyState(ReadyState.EnuReadyState.Init_Ok)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' Teste si la seconde slide de File_2 est préservée
@@ -440,7 +440,7 @@ Class AU2x8511
                 result.Message = Me.Resources.GetStringValue("Html_Response_C")
 
                 Tracehelp.FinTrace(Me.GetType.ToString, NameOf(Test), "Html_Response_C")
-                Return New ReadyState(ReadyState.EnuReadyState.Init_Ok)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' Teste si la source de copie a été préservée
@@ -461,7 +461,7 @@ Class AU2x8511
                         result.Message = Me.Resources.GetStringValue("Html_Response_D")
 
                         Tracehelp.FinTrace(Me.GetType.ToString, NameOf(Test), "Html_Response_D")
-                        Return New ReadyState(ReadyState.EnuReadyState.Init_Ok)
+                        Return New ReadyState(ReadyState.EnuReadyState.Ok)
                     End If
                 End If
             Next
@@ -480,7 +480,7 @@ Class AU2x8511
                 result.Message = Me.Resources.GetStringValue("Html_Response_E")
 
                 Tracehelp.FinTrace(Me.GetType.ToString, NameOf(Test), "Html_Response_E")
-                Return New ReadyState(ReadyState.EnuReadyState.Init_Ok)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' Bravo !
@@ -510,7 +510,7 @@ Class AU2x8511
         End Try
 
         Tracehelp.FinTrace(Me.GetType.ToString, NameOf(Test), "Ok")
-        Return New ReadyState(ReadyState.EnuReadyState.Init_Ok)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -529,15 +529,15 @@ Class AU2x8511
         Try
 
             Dim oReadyState As ReadyState = My.Component.TestComplete.CommonTasks(Me.Resources)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Init_Ok Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' When the application itself is reported down, only the files in the folders
                 ' are closed and the application settings restored; presentation settings and
                 ' the working file are skipped on this path.
-                If oReadyState.ReadyState = ReadyState.EnuReadyState.Init_Application_Ko Then
+                If oReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
                     Dim oCloseReadyState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     ' A failure here returns before RestoreParamApplication, so application
                     ' settings stay unrestored on that path.
-                    If oCloseReadyState.ReadyState <> ReadyState.EnuReadyState.Init_Ok Then
+                    If oCloseReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType.ToString, NameOf(TestComplete))
                         Return oCloseReadyState
                     End If
@@ -558,7 +558,7 @@ Class AU2x8511
 
             ' Fermer les fichiers ouverts
             oReadyState = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Init_Ok Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, NameOf(TestComplete))
                 Return oReadyState
             End If
@@ -568,7 +568,7 @@ Class AU2x8511
 
             ' Ferme tous les fichiers
             oReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Init_Ok Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, NameOf(TestComplete))
                 Return oReadyState
             End If
@@ -577,7 +577,7 @@ Class AU2x8511
             My.Component.TestComplete.QuitAppForHiddenPresentation()
 
             oReadyState = My.Component.TestComplete.FinalTasks(Me.Resources, Me.Paths)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Init_Ok Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, NameOf(TestComplete))
                 Return oReadyState
             End If

@@ -60,12 +60,12 @@ Friend Class AU2x8513
 			' Checks run in order, and the first status that is not ready is returned as is.
 			' Later steps do not run.
 			initStatus = My.Component.PreInit.isApplicationInstalled(Me.Resources)
-			If initStatus.ReadyState <> ReadyState.EnuReadyState.ITEM_READY Then
+			If initStatus.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "PreInit")
 				Return initStatus
 			End If
 			initStatus = My.Component.PreInit.IsDialogBoxClosed(Me.Resources)
-			If initStatus.ReadyState <> ReadyState.EnuReadyState.ITEM_READY Then
+			If initStatus.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "PreInit")
 				Return initStatus
 			End If
@@ -78,7 +78,7 @@ Friend Class AU2x8513
 
 
 			initStatus = My.Component.PreInit.FinalTasks(Me.Resources)
-			If initStatus.ReadyState <> ReadyState.EnuReadyState.ITEM_READY Then
+			If initStatus.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "PreInit")
 				Return initStatus
 			End If
@@ -112,7 +112,7 @@ Friend Class AU2x8513
 
 			' The common tasks must report ready before any file is copied or opened.
 			initStatus = My.Component.Init.CommonTasks(Me.Resources, Me.Paths)
-			If initStatus.ReadyState <> ReadyState.EnuReadyState.ITEM_READY Then
+			If initStatus.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "Init")
 				Return initStatus
 			End If
@@ -191,7 +191,7 @@ Friend Class AU2x8513
 
 			Dim initStatus As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
 			initStatus = My.Component.InitComplete.FinalTasks(Me.Resources, Me.Paths)
-			If initStatus.ReadyState <> ReadyState.EnuReadyState.ITEM_READY Then
+			If initStatus.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "InitComplete")
 				Return initStatus
 			End If
@@ -221,7 +221,7 @@ Friend Class AU2x8513
 			Dim initStatus As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
 
 			initStatus = My.Component.PreTest.CommonTasks(Me.Resources)
-			If initStatus.ReadyState <> ReadyState.EnuReadyState.ITEM_READY Then
+			If initStatus.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
 				Return initStatus
 			End If
@@ -231,7 +231,7 @@ Friend Class AU2x8513
 			initStatus = My.Component.PreTest.GetPresentation(Me.Resources, _
 				   Me.Paths, Me.presentation, _
 				   CType(Me.Resources, Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
-			If initStatus.ReadyState <> ReadyState.EnuReadyState.ITEM_READY Then
+			If initStatus.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
 				Return initStatus
 			End If
@@ -240,31 +240,31 @@ Friend Class AU2x8513
 			' Each check assumes the earlier ones passed. The presentation must be found and
 			' active before its tags and slides are inspected.
 			initStatus = My.Component.PreTest.IsPresentationActive(Me.Resources, Me.presentation)
-			If initStatus.ReadyState <> ReadyState.EnuReadyState.ITEM_READY Then
+			If initStatus.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
 				Return initStatus
 			End If
 			initStatus = My.Component.PreTest.TagOk(Me.Resources, Me.presentation)
-			If initStatus.ReadyState <> ReadyState.EnuReadyState.ITEM_READY Then
+			If initStatus.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
 				Return initStatus
 			End If
 
 			' This fails early if slide 8 is missing, because Test reads that slide directly.
 			initStatus = My.Component.PreTest.SlidesOk(Me.Resources, Me.presentation, 8)
-			If initStatus.ReadyState <> ReadyState.EnuReadyState.ITEM_READY Then
+			If initStatus.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
 				Return initStatus
 			End If
 
 			initStatus = My.Component.PreTest.NewShapeInMask(Me.Resources, 1, Me.presentation, 8, 0, 0)
-			If initStatus.ReadyState <> ReadyState.EnuReadyState.ITEM_READY Then
+			If initStatus.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
 				Return initStatus
 			End If
 
 			initStatus = My.Component.PreTest.FinalTasks(Me.Resources)
-			If initStatus.ReadyState <> ReadyState.EnuReadyState.ITEM_READY Then
+			If initStatus.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
 				Return initStatus
 			End If
@@ -306,7 +306,7 @@ Friend Class AU2x8513
 				result.Message = CType(Me.Resources, Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_SRF")
 				Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_SRF")
 
-				Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.ITEM_READY)
+				Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.Ok)
 			End If
 
 			' The checks below read shape, so they are reached only when exactly one counted
@@ -315,7 +315,7 @@ Friend Class AU2x8513
 				result.Score = 0
 				result.Message = CType(Me.Resources, Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_B")
 				Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_B")
-				Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.ITEM_READY)
+				Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.Ok)
 			End If
 
 			' OLE objects are rejected before the media test so that an embedded or linked
@@ -326,7 +326,7 @@ Friend Class AU2x8513
 				result.Score = 0
 				result.Message = CType(Me.Resources, Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_E")
 				Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_E")
-				Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.ITEM_READY)
+				Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.Ok)
 			End If
 
 			' A movie action button is a different kind of shape from an inserted video, so it
@@ -335,7 +335,7 @@ Friend Class AU2x8513
 				result.Score = 0
 				result.Message = CType(Me.Resources, Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_D")
 				Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_D")
-				Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.ITEM_READY)
+				Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.Ok)
 			End If
 
 			' Any other shape that is not movie media falls back to the same SRF message as an
@@ -344,7 +344,7 @@ Friend Class AU2x8513
 				result.Score = 0
 				result.Message = CType(Me.Resources, Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_SRF")
 				Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_SRF")
-				Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.ITEM_READY)
+				Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.Ok)
 			End If
 
 			' The expected shape name is the destination name of the second copied file, cut
@@ -354,7 +354,7 @@ Friend Class AU2x8513
 				result.Score = 0
 				result.Message = CType(Me.Resources, Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_C")
 				Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_C")
-				Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.ITEM_READY)
+				Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.Ok)
 			End If
 
 			' Both settings must match. Playback has to start on entry, and StopAfterSlides
@@ -364,7 +364,7 @@ Friend Class AU2x8513
 				result.Score = 0
 				result.Message = CType(Me.Resources, Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_F")
 				Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_F")
-				Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.ITEM_READY)
+				Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.Ok)
 			End If
 
 
@@ -388,7 +388,7 @@ Friend Class AU2x8513
 		End Try
 
 		Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Ok")
-		Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.ITEM_READY)
+		Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.Ok)
 	End Function
 
 	Public Overrides Function TestComplete() As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
@@ -399,12 +399,12 @@ Friend Class AU2x8513
 			initStatus = My.Component.TestComplete.CommonTasks(Me.Resources)
 			' On the not-ready path, files in the folders are closed only for ITEM_NOT_READY.
 			' Application settings are restored for every not-ready state before returning.
-			If initStatus.ReadyState <> ReadyState.EnuReadyState.ITEM_READY Then
-				If initStatus.ReadyState = ReadyState.EnuReadyState.ITEM_NOT_READY Then
+			If initStatus.ReadyState <> ReadyState.EnuReadyState.Ok Then
+				If initStatus.ReadyState = ReadyState.EnuReadyState.Ko Then
 					Dim initStatusTmp As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
 
 					initStatusTmp = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-					If initStatusTmp.ReadyState <> ReadyState.EnuReadyState.ITEM_READY Then
+					If initStatusTmp.ReadyState <> ReadyState.EnuReadyState.Ok Then
 						Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
 						Return initStatusTmp
 					End If
@@ -426,7 +426,7 @@ Friend Class AU2x8513
 			' Other files are closed after the working file, and before the application
 			' settings are restored.
 			initStatus = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-			If initStatus.ReadyState <> ReadyState.EnuReadyState.ITEM_READY Then
+			If initStatus.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
 				Return initStatus
 			End If
@@ -434,7 +434,7 @@ Friend Class AU2x8513
 
 
 			initStatus = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-			If initStatus.ReadyState <> ReadyState.EnuReadyState.ITEM_READY Then
+			If initStatus.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
 				Return initStatus
 			End If
@@ -443,7 +443,7 @@ Friend Class AU2x8513
 			' closed.
 			My.Component.TestComplete.QuitAppForHiddenPresentation()
 			initStatus = My.Component.TestComplete.FinalTasks(Me.Resources, Me.Paths)
-			If initStatus.ReadyState <> ReadyState.EnuReadyState.ITEM_READY Then
+			If initStatus.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
 				Return initStatus
 			End If

@@ -85,7 +85,7 @@ Friend Class AU2x8515
             ' the application is installed and no dialog box is open.
             Dim result As AssignedUnit.ReadyState = My.Component.PreInit.isApplicationInstalled(Me.Resources)
 
-            If result.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If result.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return result
@@ -94,7 +94,7 @@ Friend Class AU2x8515
 
             result = My.Component.PreInit.IsDialogBoxClosed(Me.Resources)
 
-            If result.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If result.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return result
@@ -108,7 +108,7 @@ Friend Class AU2x8515
 
             result = My.Component.PreInit.FinalTasks(Me.Resources)
 
-            If result.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If result.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return result
@@ -154,7 +154,7 @@ Friend Class AU2x8515
         Try
             Dim result As AssignedUnit.ReadyState = My.Component.Init.CommonTasks(Me.Resources, Me.Paths)
 
-            If result.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If result.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Init")
                 Return result
@@ -233,7 +233,7 @@ Friend Class AU2x8515
             ' the file that PreTest later checks.
             My.Component.ApplicationManager.Application.CommandBars.ExecuteMso("FileSave")
             Dim result As AssignedUnit.ReadyState = My.Component.InitComplete.FinalTasks(Me.Resources, Me.Paths)
-            If result.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If result.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return result
             End If
@@ -274,7 +274,7 @@ Friend Class AU2x8515
 
             Dim result As AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks(Me.Resources)
 
-            If result.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If result.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return result
@@ -284,7 +284,7 @@ Friend Class AU2x8515
 
             result = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, Me.presentation, Me.Resources.GetStringValue("File_DestinationName_1"))
 
-            If result.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If result.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return result
@@ -297,7 +297,7 @@ Friend Class AU2x8515
 
             result = My.Component.PreTest.IsPresentationActive(Me.Resources, Me.presentation)
 
-            If result.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If result.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return result
@@ -306,7 +306,7 @@ Friend Class AU2x8515
 
             result = My.Component.PreTest.TagOk(Me.Resources, Me.presentation)
 
-            If result.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If result.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return result
@@ -314,7 +314,7 @@ Friend Class AU2x8515
             End If
 
             result = My.Component.PreTest.SlidesOk(Me.Resources, Me.presentation, 8)
-            If result.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If result.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return result
@@ -322,7 +322,7 @@ Friend Class AU2x8515
             End If
 
             result = My.Component.PreTest.NewShapeInMask(Me.Resources, 1, Me.presentation, 1, 0, 0)
-            If result.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If result.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return result
@@ -331,7 +331,7 @@ Friend Class AU2x8515
 
             result = My.Component.PreTest.FinalTasks(Me.Resources)
 
-            If result.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If result.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return result
@@ -404,7 +404,7 @@ Friend Class AU2x8515
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_SRF")
                 ' A failed answer still returns OK, because grading succeeded; only exceptions
                 ' mark a real error.
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             End If
 
@@ -413,7 +413,7 @@ Friend Class AU2x8515
                 result.Message = Me.Resources.GetStringValue("Html_Response_B")
 
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' shape can only be Nothing when the count is zero, and that case has already
@@ -424,7 +424,7 @@ Friend Class AU2x8515
                 result.Message = Me.Resources.GetStringValue("Html_Response_C")
 
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_C")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             End If
 
@@ -434,7 +434,7 @@ Friend Class AU2x8515
                 result.Message = Me.Resources.GetStringValue("Html_Response_D")
 
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_D")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             End If
 
@@ -446,7 +446,7 @@ Friend Class AU2x8515
                 result.Message = Me.Resources.GetStringValue("Html_Response_F")
 
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_F")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             End If
 
@@ -457,7 +457,7 @@ Friend Class AU2x8515
                 result.Message = Me.Resources.GetStringValue("Html_Response_E")
 
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_E")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             End If
 
@@ -493,7 +493,7 @@ Friend Class AU2x8515
 
         Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
 
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -513,14 +513,14 @@ Friend Class AU2x8515
 
             Dim result As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Me.Resources)
 
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' In the waiting state the files in the working and template folders are
                 ' closed first; if that fails its result is returned and application settings
                 ' are not restored.
-                If result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.waiting Then
+                If result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim resultTemp As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-                    If resultTemp.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+                    If resultTemp.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                         Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return resultTemp
@@ -541,7 +541,7 @@ Friend Class AU2x8515
 
                 result = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
 
-                If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+                If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                     Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                     Return result
@@ -555,7 +555,7 @@ Friend Class AU2x8515
 
                 result = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
 
-                If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+                If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
 
                     Return result
@@ -565,7 +565,7 @@ Friend Class AU2x8515
 
                 result = My.Component.TestComplete.FinalTasks(Me.Resources, Me.Paths)
 
-                If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+                If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                     Return result
                 End If

@@ -139,7 +139,7 @@ Class AU2x8516
 
             ret = My.Component.PreInit.isApplicationInstalled(MyBase.Resources)
 
-            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.None Then
+            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return ret
@@ -150,7 +150,7 @@ Class AU2x8516
 
             ret = My.Component.PreInit.IsDialogBoxClosed(MyBase.Resources)
 
-            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.None Then
+            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return ret
@@ -173,7 +173,7 @@ Class AU2x8516
 
             ret = My.Component.PreInit.FinalTasks(MyBase.Resources)
 
-            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.None Then
+            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return ret
@@ -231,7 +231,7 @@ Class AU2x8516
 
             ret = My.Component.Init.CommonTasks(MyBase.Resources, Paths)
 
-            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.None Then
+            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType.ToString, "Init")
                 Return ret
@@ -339,7 +339,7 @@ Class AU2x8516
 
             ret = My.Component.InitComplete.FinalTasks(MyBase.Resources, Paths)
 
-            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.None Then
+            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType.ToString(), "InitComplete")
                 Return ret
@@ -389,7 +389,7 @@ Class AU2x8516
 
             'Tache commune 
             retour = My.Component.PreTest.CommonTasks(MyBase.Resources)
-            If retour.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.None Then
+            If retour.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return retour
@@ -403,7 +403,7 @@ Class AU2x8516
             'Obtient la présentation en cours d'utilisation
             retour = My.Component.PreTest.GetPresentation(MyBase.Resources, Paths, presentation, CType(MyBase.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
 
-            If retour.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.None Then
+            If retour.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return retour
@@ -418,7 +418,7 @@ Class AU2x8516
 
             'la presentation en cours est elle la bonne?
             retour = My.Component.PreTest.IsPresentationActive(MyBase.Resources, presentation)
-            If retour.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.None Then
+            If retour.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return retour
@@ -427,7 +427,7 @@ Class AU2x8516
 
             'le tag est il present au niveau de l'objet
             retour = My.Component.PreTest.TagOk(MyBase.Resources, presentation)
-            If retour.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.None Then
+            If retour.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return retour
@@ -436,7 +436,7 @@ Class AU2x8516
 
             'verfier que le noombre de slides est de retour 8
             retour = My.Component.PreTest.SlidesOk(MyBase.Resources, presentation, 8)
-            If retour.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.None Then
+            If retour.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return retour
@@ -447,14 +447,14 @@ Class AU2x8516
             retour = My.Component.PreTest.TagShapeOk(MyBase.Resources, presentation, 1, "JALRALOR1", shapeStateJALRALOR1, True)
             ' Test later reads ShapeIndex from shapeStateJALRALOR1 and shapeStateJALRALOR2.
             ' Both shape checks must therefore pass before Test runs.
-            If retour.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.None Then
+            If retour.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return retour
             End If
 
             'le tag est il present au niveau de l'objet 
             retour = My.Component.PreTest.TagShapeOk(MyBase.Resources, presentation, 1, "JALRALOR2", shapeStateJALRALOR2, True)
-            If retour.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.None Then
+            If retour.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return retour
@@ -465,7 +465,7 @@ Class AU2x8516
 
             retour = My.Component.PreTest.AnimationVisibleOk(MyBase.Resources, presentation)
 
-            If retour.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.None Then
+            If retour.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return retour
             End If
@@ -473,7 +473,7 @@ Class AU2x8516
             'Tache finale commune---> Test de l'existence des applications rep JALRALOR AU, Blocage de"Jalralor_menus.exe"....
 
             retour = My.Component.PreTest.FinalTasks(MyBase.Resources)
-            If retour.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.None Then
+            If retour.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return retour
             End If
@@ -584,7 +584,7 @@ Class AU2x8516
 
                 Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_SRF")
 
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.None)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             ElseIf nbShapeJALRALOR > 1 Then
 
@@ -594,7 +594,7 @@ Class AU2x8516
 
                 Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_B")
 
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.None)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             End If
 
@@ -625,7 +625,7 @@ Class AU2x8516
 
                     Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_C")
 
-                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.None)
+                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
                 End If
 
@@ -643,7 +643,7 @@ Class AU2x8516
 
                 Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_D")
 
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.None)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
 
             ElseIf nbOk <> 2 Then
@@ -654,7 +654,7 @@ Class AU2x8516
 
                 Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_E")
 
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.None)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             Else
 
@@ -689,7 +689,7 @@ Class AU2x8516
 
                                 Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_F")
 
-                                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.None)
+                                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
                             Else
 
@@ -707,7 +707,7 @@ Class AU2x8516
 
                                 Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_G")
 
-                                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.None)
+                                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
                             End If
 
@@ -732,7 +732,7 @@ Class AU2x8516
 
                 Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_H")
 
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.None)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             ElseIf presentation.Slides(1).TimeLine.MainSequence.Item(1).DisplayName.Trim.ToLower = presentation.Slides(1).Shapes(numSlide_a_tester).TextFrame2.TextRange.Text.ToLower.Trim = False _
             Or presentation.Slides(1).TimeLine.MainSequence.Item(2).DisplayName.Trim.ToLower = presentation.Slides(1).Shapes(numSlide).TextFrame2.TextRange.Text.ToLower.Trim = False _
@@ -749,7 +749,7 @@ Class AU2x8516
 
                 Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_I")
 
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.None)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             Else
 
@@ -794,7 +794,7 @@ Class AU2x8516
 
 
         Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.None)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
 
     End Function
@@ -817,16 +817,16 @@ Class AU2x8516
             ret = My.Component.TestComplete.CommonTasks(MyBase.Resources)
 
             'gerer le mécanisme de sauvegarde
-            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.None Then
+            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' A state other than None from CommonTasks takes the save path. Only a True
                 ' state closes the files in the Jalralor folders, but application parameters
                 ' are restored in either case before returning. RestoreParamPresentation and
                 ' CloseWorkingFile are not reached on this path.
-                If ret.ReadyState = AssignedUnit.ReadyState.EnuReadyState.[True] Then
+                If ret.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                     ret = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(MyBase.Resources), Paths.TemplateFolder(MyBase.Resources), MyBase.Resources)
 
-                    If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.None Then
+                    If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                         Return ret
                     End If
@@ -856,7 +856,7 @@ Class AU2x8516
 
             ret = My.Component.TestComplete.CloseOtherFiles(MyBase.Resources)
 
-            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.None Then
+            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return ret
@@ -871,7 +871,7 @@ Class AU2x8516
 
             ret = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(MyBase.Resources), Paths.TemplateFolder(MyBase.Resources), MyBase.Resources)
 
-            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.None Then
+            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return ret
@@ -884,7 +884,7 @@ Class AU2x8516
 
             ret = My.Component.TestComplete.FinalTasks(MyBase.Resources, Paths)
 
-            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.None Then
+            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return ret

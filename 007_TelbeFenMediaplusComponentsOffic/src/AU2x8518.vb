@@ -102,13 +102,13 @@ Friend Class AU2x8518
             ipiReadyState = My.Component.PreInit.isApplicationInstalled(Me.Resources)
             ' Each check returns its non-Valid state at once, so later steps do not run. The
             ' trace is closed on every exit.
-            If ipiReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Valid Then
+            If ipiReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return ipiReadyState
             End If
 
             ipiReadyState = My.Component.PreInit.IsDialogBoxClosed(Me.Resources)
-            If ipiReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Valid Then
+            If ipiReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return ipiReadyState
             End If
@@ -120,7 +120,7 @@ Friend Class AU2x8518
 
             'Final Tasks
             ipiReadyState = My.Component.PreInit.FinalTasks(Me.Resources)
-            If ipiReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Valid Then
+            If ipiReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return ipiReadyState
             End If
@@ -156,7 +156,7 @@ Friend Class AU2x8518
             Dim ipiReadyState As AssignedUnit.ReadyState
             'Launch the Common Tasks
             ipiReadyState = My.Component.Init.CommonTasks(Me.Resources, Me.Paths)
-            If ipiReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Valid Then
+            If ipiReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return ipiReadyState
             End If
@@ -164,7 +164,7 @@ Friend Class AU2x8518
             Dim objFolderInfos As New FolderInfos
 
             objFolderInfos.SourceFolder = Paths.SourceFilePath
-            objFolderInfos.DestinationFolder = Paths.Item(Resources)
+            objFolderInfos.DestinationFolder = Paths.WorkingFolder(Resources)
 
 
             ' The trainee works on a copy placed in the per-user destination folder, never on
@@ -241,7 +241,7 @@ Friend Class AU2x8518
 
             'Do final tasks
             ipiReadyState = My.Component.InitComplete.FinalTasks(Resources, Paths)
-            If ipiReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Valid Then
+            If ipiReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return ipiReadyState
             End If
@@ -280,7 +280,7 @@ Friend Class AU2x8518
 
             'Launch the Common Tasks.
             ipiReadyState = My.Component.PreTest.CommonTasks(Me.Resources)
-            If ipiReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Valid Then
+            If ipiReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ipiReadyState
             End If
@@ -290,7 +290,7 @@ Friend Class AU2x8518
 
             'Get the presentation object
             ipiReadyState = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, Me.presentation, Me.Resources.GetStringValue("File_DestinationName_1"))
-            If ipiReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Valid Then
+            If ipiReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ipiReadyState
             End If
@@ -300,34 +300,34 @@ Friend Class AU2x8518
 
             'Check if the Presentation window is active
             ipiReadyState = My.Component.PreTest.IsPresentationActive(Me.Resources, Me.presentation)
-            If ipiReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Valid Then
+            If ipiReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ipiReadyState
             End If
 
             ipiReadyState = My.Component.PreTest.TagOk(Me.Resources, Me.presentation)
-            If ipiReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Valid Then
+            If ipiReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ipiReadyState
             End If
 
             'Check if the number of slides is correct. Exactly 8 slides must be present.
             ipiReadyState = My.Component.PreTest.SlidesOk(Me.Resources, Me.presentation, 8)
-            If ipiReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Valid Then
+            If ipiReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ipiReadyState
             End If
 
             'Check the tag for the shape
             ipiReadyState = My.Component.PreTest.TagShapeOk(Me.Resources, Me.presentation, 2, "JALRALOR1", Me.shapeStateJALRALOR1, False)
-            If ipiReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Valid Then
+            If ipiReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ipiReadyState
             End If
 
             'Check the tag for the shape
             ipiReadyState = My.Component.PreTest.TagShapeOk(Me.Resources, Me.presentation, 2, "JALRALOR2", Me.shapeStateJALRALOR2, False)
-            If ipiReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Valid Then
+            If ipiReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ipiReadyState
             End If
@@ -336,20 +336,20 @@ Friend Class AU2x8518
             ' Uses the shape found by tag in the step above, together with the count recorded
             ' in InitComplete.
             ipiReadyState = My.Component.PreTest.IsNumberparagraphOK(Me.Resources, Me.presentation, 2, Me.shapeStateJALRALOR2.ShapeIndex, userParameters.NumberParagraph)
-            If ipiReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Valid Then
+            If ipiReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ipiReadyState
             End If
 
             ipiReadyState = My.Component.PreTest.AnimationVisibleOk(Me.Resources, Me.presentation)
-            If ipiReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Valid Then
+            If ipiReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ipiReadyState
             End If
 
             'Do final tasks
             ipiReadyState = My.Component.PreTest.FinalTasks(Me.Resources)
-            If ipiReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Valid Then
+            If ipiReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ipiReadyState
             End If
@@ -429,7 +429,7 @@ Friend Class AU2x8518
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_B")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New ReadyState(AssignedUnit.ReadyState.enuReadyState.Valid)
+                Return New ReadyState(AssignedUnit.ReadyState.enuReadyState.Ok)
             End If
 
             'Re - initialize the variables
@@ -453,7 +453,7 @@ Friend Class AU2x8518
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_SRF")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New ReadyState(AssignedUnit.ReadyState.enuReadyState.Valid)
+                Return New ReadyState(AssignedUnit.ReadyState.enuReadyState.Ok)
             End If
 
             ' Grouping by a level deeper than any paragraph, such as the fourth with a deepest
@@ -463,7 +463,7 @@ Friend Class AU2x8518
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_C")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New ReadyState(AssignedUnit.ReadyState.enuReadyState.Valid)
+                Return New ReadyState(AssignedUnit.ReadyState.enuReadyState.Ok)
             End If
 
             ' Any nonzero AdvanceTime means the text starts on a timer instead of on click.
@@ -471,7 +471,7 @@ Friend Class AU2x8518
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_D")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
-                Return New ReadyState(AssignedUnit.ReadyState.enuReadyState.Valid)
+                Return New ReadyState(AssignedUnit.ReadyState.enuReadyState.Ok)
             End If
 
 
@@ -481,7 +481,7 @@ Friend Class AU2x8518
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_E")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_E")
-                Return New ReadyState(AssignedUnit.ReadyState.enuReadyState.Valid)
+                Return New ReadyState(AssignedUnit.ReadyState.enuReadyState.Ok)
             End If
 
             'The test is successful
@@ -513,7 +513,7 @@ Friend Class AU2x8518
             End If
         End Try
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New ReadyState(AssignedUnit.ReadyState.enuReadyState.Valid)
+        Return New ReadyState(AssignedUnit.ReadyState.enuReadyState.Ok)
     End Function
 
 #End Region
@@ -533,17 +533,17 @@ Friend Class AU2x8518
 
             'Launch the Common Tasks
             ipiReadyState = My.Component.TestComplete.CommonTasks(Me.Resources)
-            If ipiReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Valid Then
+            If ipiReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 ' A Help state means files other than the templates are open. Those files are
                 ' closed, the application settings are restored, and the original Help state
                 ' is returned. The presentation settings are not restored on this branch.
-                If ipiReadyState.ReadyState = AssignedUnit.ReadyState.enuReadyState.Help Then
+                If ipiReadyState.ReadyState = AssignedUnit.ReadyState.enuReadyState.Ok Then
                     'IF a Help message was returned by the verification function it means that the user has other files open other than files corresponding to templates. Close them.
                     Dim IpiReadyStateOverload As AssignedUnit.ReadyState
                     ' A failure here returns before RestoreParamApplication, so the
                     ' application settings stay unrestored on that path.
-                    IpiReadyStateOverload = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.Item(Resources), Me.Paths.TemplateFolder(Resources), Me.Resources)
-                    If IpiReadyStateOverload.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Valid Then
+                    IpiReadyStateOverload = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Resources), Me.Paths.TemplateFolder(Resources), Me.Resources)
+                    If IpiReadyStateOverload.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return IpiReadyStateOverload
                     End If
@@ -567,7 +567,7 @@ Friend Class AU2x8518
                 'Close the other files
                 ipiReadyState = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
                 ' An early return here skips the application restore below.
-                If ipiReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Valid Then
+                If ipiReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                     Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                     Return ipiReadyState
                 End If
@@ -575,8 +575,8 @@ Friend Class AU2x8518
                 'Restore the paramètres users
                 My.Component.TestComplete.RestoreParamApplication(Me.userParameters)
                 'Close all files in JALRALOR folder
-                ipiReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.Item(Resources), Me.Paths.TemplateFolder(Resources), Me.Resources)
-                If ipiReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Valid Then
+                ipiReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Resources), Me.Paths.TemplateFolder(Resources), Me.Resources)
+                If ipiReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                     Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                     Return ipiReadyState
                 End If
@@ -585,7 +585,7 @@ Friend Class AU2x8518
 
                 'Do final tasks
                 ipiReadyState = My.Component.TestComplete.FinalTasks(Me.Resources, Paths)
-                If ipiReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Valid Then
+                If ipiReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                     Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                     Return ipiReadyState
                 End If

@@ -78,14 +78,14 @@ Friend Class AU2x8519
             myReadyState = My.Component.PreInit.isApplicationInstalled(Me.Resources)
             ' Returning a non-Complete state skips MyBase.PreInit, and later steps are not
             ' run.
-            If myReadyState.ReadyState <> ReadyState.EnuReadyState.Complete Then
+            If myReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return myReadyState
             End If
 
             'Check if Dialog Opened
             myReadyState = My.Component.PreInit.IsDialogBoxClosed(Me.Resources)
-            If myReadyState.ReadyState <> ReadyState.EnuReadyState.Complete Then
+            If myReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return myReadyState
             End If
@@ -98,7 +98,7 @@ Friend Class AU2x8519
             Me.userParameters = My.Component.PreInit.SaveParamApplication(Me.Resources)
 
             myReadyState = My.Component.PreInit.FinalTasks(Me.Resources)
-            If myReadyState.ReadyState <> ReadyState.EnuReadyState.Complete Then
+            If myReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return myReadyState
             End If
@@ -133,7 +133,7 @@ Friend Class AU2x8519
             Dim myReadyState As ReadyState
 
             myReadyState = My.Component.Init.CommonTasks(Me.Resources, Me.Paths)
-            If myReadyState.ReadyState <> ReadyState.EnuReadyState.Complete Then
+            If myReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Init")
                 Return myReadyState
             End If
@@ -141,7 +141,7 @@ Friend Class AU2x8519
             Dim sourceFolder As TelbeFen.Mediaplus.Client.Plugin.Base.Component.FolderInfos = New TelbeFen.Mediaplus.Client.Plugin.Base.Component.FolderInfos With _
              {
              .SourceFolder = Me.Paths.SourceFilePath,
-             .DestinationFolder = Me.Paths.Item(Me.Resources)
+             .DestinationFolder = Me.Paths.WorkingFolder(Me.Resources)
              }
             FilesToCopy = New TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileInfos( _
             Me.Resources.GetStringValue("File_SourceName_1"), _
@@ -166,7 +166,7 @@ Friend Class AU2x8519
             My.Component.Init.SaveParamPresentation(userParameters)
 
             myReadyState = My.Component.Init.FinalTasks(Me.Resources, Me.Paths, userParameters)
-            If myReadyState.ReadyState <> ReadyState.EnuReadyState.Complete Then
+            If myReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Init")
                 Return myReadyState
             End If
@@ -212,7 +212,7 @@ Friend Class AU2x8519
             application.CommandBars.ExecuteMso("FileSave")
 
             myReadyState = My.Component.InitComplete.FinalTasks(Me.Resources, Me.Paths)
-            If myReadyState.ReadyState <> ReadyState.EnuReadyState.Complete Then
+            If myReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return myReadyState
             End If
@@ -247,7 +247,7 @@ Friend Class AU2x8519
 
             'On passe le focus sur l'application
             myReadyState = My.Component.PreTest.CommonTasks(Me.Resources)
-            If myReadyState.ReadyState <> ReadyState.EnuReadyState.Complete Then
+            If myReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
@@ -256,7 +256,7 @@ Friend Class AU2x8519
             Activate(False)
 
             myReadyState = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, Me.presentation, Me.Resources.GetStringValue("File_DestinationName_1"))
-            If myReadyState.ReadyState <> ReadyState.EnuReadyState.Complete Then
+            If myReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
@@ -267,19 +267,19 @@ Friend Class AU2x8519
             End If
 
             myReadyState = My.Component.PreTest.IsPresentationActive(Me.Resources, Me.presentation)
-            If myReadyState.ReadyState <> ReadyState.EnuReadyState.Complete Then
+            If myReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
 
             myReadyState = My.Component.PreTest.TagOk(Me.Resources, Me.presentation)
-            If myReadyState.ReadyState <> ReadyState.EnuReadyState.Complete Then
+            If myReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
 
             myReadyState = My.Component.PreTest.SlidesOk(Me.Resources, Me.presentation, 8)
-            If myReadyState.ReadyState <> ReadyState.EnuReadyState.Complete Then
+            If myReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
@@ -287,26 +287,26 @@ Friend Class AU2x8519
             ' Both tagged shapes must be found on slide 1. Their states give the shape indexes
             ' that Test passes to CheckAnimObject.
             myReadyState = My.Component.PreTest.TagShapeOk(Me.Resources, Me.presentation, 1, "JALRALOR1", Me.shapeStateJALRALOR1, False)
-            If myReadyState.ReadyState <> ReadyState.EnuReadyState.Complete Then
+            If myReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
 
             myReadyState = My.Component.PreTest.TagShapeOk(Me.Resources, Me.presentation, 1, "JALRALOR2", Me.shapeStateJALRALOR2, False)
-            If myReadyState.ReadyState <> ReadyState.EnuReadyState.Complete Then
+            If myReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
 
             ' check animation pane is visible
             myReadyState = My.Component.PreTest.AnimationVisibleOk(Me.Resources, Me.presentation)
-            If myReadyState.ReadyState <> ReadyState.EnuReadyState.Complete Then
+            If myReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
 
             myReadyState = My.Component.PreTest.FinalTasks(Me.Resources)
-            If myReadyState.ReadyState <> ReadyState.EnuReadyState.Complete Then
+            If myReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
@@ -378,7 +378,7 @@ Friend Class AU2x8519
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_A")
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return New ReadyState(ReadyState.EnuReadyState.Complete)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' The order of the checks decides which message the learner sees. Count comes
@@ -388,7 +388,7 @@ Friend Class AU2x8519
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_B")
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New ReadyState(ReadyState.EnuReadyState.Complete)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' The three flags start True and RecupTimeAnimObject only ever sets them to False.
@@ -400,7 +400,7 @@ Friend Class AU2x8519
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_SRF")
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New ReadyState(ReadyState.EnuReadyState.Complete)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             result.Score = 100
@@ -435,7 +435,7 @@ Friend Class AU2x8519
 
         ' Test returns Complete without calling MyBase.Test. The score alone carries the
         ' outcome.
-        Return New ReadyState(ReadyState.EnuReadyState.Complete)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
     End Function
 #End Region
@@ -453,12 +453,12 @@ Friend Class AU2x8519
             ' parameters and returns Ok. Any other state only restores application parameters
             ' and returns.
             myReadyState = My.Component.TestComplete.CommonTasks(Me.Resources)
-            If myReadyState.ReadyState <> ReadyState.EnuReadyState.Complete Then
+            If myReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' On anticipe la cloture des livres apprenants (mais seulement si on n'a pas d'erreur lors de CommonTask
                 If myReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
                     ' Cloture des livres apprenants et à la racine du dossier fichier
-                    closeReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.Item(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-                    If closeReadyState.ReadyState <> ReadyState.EnuReadyState.Complete Then
+                    closeReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+                    If closeReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return closeReadyState
                     End If
@@ -479,7 +479,7 @@ Friend Class AU2x8519
             My.Component.TestComplete.CloseWorkingFile(Me.Resources, 1)
 
             myReadyState = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If myReadyState.ReadyState <> ReadyState.EnuReadyState.Complete Then
+            If myReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return myReadyState
             End If
@@ -489,8 +489,8 @@ Friend Class AU2x8519
             My.Component.TestComplete.RestoreParamApplication(Me.userParameters)
 
             ' Cloture des livres apprenants et à la racine du dossier fichier
-            myReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.Item(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-            If myReadyState.ReadyState <> ReadyState.EnuReadyState.Complete Then
+            myReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+            If myReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return myReadyState
             End If
@@ -498,7 +498,7 @@ Friend Class AU2x8519
             My.Component.TestComplete.QuitAppForHiddenPresentation()
 
             myReadyState = My.Component.TestComplete.FinalTasks(Me.Resources, Me.Paths)
-            If myReadyState.ReadyState <> ReadyState.EnuReadyState.Complete Then
+            If myReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return myReadyState
             End If

@@ -64,14 +64,14 @@ Class AU2x8520
 
             'Tester si l'application est installée
             rslt = My.Component.PreInit.isApplicationInstalled(Resources)
-            If rslt.ReadyState <> ReadyState.EnuReadyState.ok Then
+            If rslt.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return rslt
             End If
 
             'Tester si la boite de dialogue Windows Powerpoint est fermée
             rslt = My.Component.PreInit.IsDialogBoxClosed(Resources)
-            If rslt.ReadyState <> ReadyState.EnuReadyState.ok Then
+            If rslt.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return rslt
             End If
@@ -85,7 +85,7 @@ Class AU2x8520
 
             'Commun Preinit 
             rslt = My.Component.PreInit.FinalTasks(Resources)
-            If rslt.ReadyState <> ReadyState.EnuReadyState.ok Then
+            If rslt.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return rslt
             End If
@@ -121,7 +121,7 @@ Class AU2x8520
 
             'tache init commun 
             Dim Rslt = My.Component.Init.CommonTasks(Resources, Paths)
-            If Rslt.ReadyState <> ReadyState.EnuReadyState.ok Then
+            If Rslt.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Init")
                 Return Rslt
             End If
@@ -209,7 +209,7 @@ Class AU2x8520
 
             'commun initcomplete 
             Dim rslt = My.Component.InitComplete.FinalTasks(Resources, Paths)
-            If rslt.ReadyState <> ReadyState.EnuReadyState.ok Then
+            If rslt.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return rslt
             End If
@@ -247,7 +247,7 @@ Class AU2x8520
 
             'Commun PreTest 
             rslt = My.Component.PreTest.CommonTasks(Resources)
-            If rslt.ReadyState <> ReadyState.EnuReadyState.ok Then
+            If rslt.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return rslt
             End If
@@ -256,7 +256,7 @@ Class AU2x8520
             My.Component.ApplicationManager.Activate(False)
 
             rslt = My.Component.PreTest.GetPresentation(Resources, Paths, Me.presentation, Resources.GetStringValue("File_DestinationName_1"))
-            If rslt.ReadyState <> ReadyState.EnuReadyState.ok Then
+            If rslt.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return rslt
             End If
@@ -271,20 +271,20 @@ Class AU2x8520
 
             'Vérification que les paramètres sont bon pour continuer .
             rslt = My.Component.PreTest.IsPresentationActive(Resources, Me.presentation)
-            If rslt.ReadyState <> ReadyState.EnuReadyState.ok Then
+            If rslt.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return rslt
             End If
 
             'Contrôle que la barre d'outil est trouvée dans l'éxécutable PowerPoint 
             rslt = My.Component.PreTest.TagOk(Resources, Me.presentation)
-            If rslt.ReadyState <> ReadyState.EnuReadyState.ok Then
+            If rslt.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return rslt
             End If
 
             rslt = My.Component.PreTest.SlidesOk(Resources, Me.presentation, 8)
-            If rslt.ReadyState <> ReadyState.EnuReadyState.ok Then
+            If rslt.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return rslt
             End If
@@ -295,7 +295,7 @@ Class AU2x8520
 
             'Commun PreTest 
             rslt = My.Component.PreTest.FinalTasks(Resources)
-            If rslt.ReadyState <> ReadyState.EnuReadyState.ok Then
+            If rslt.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return rslt
             End If
@@ -357,7 +357,7 @@ Class AU2x8520
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_SRF")
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_SRF")
-                Return New ReadyState(ReadyState.EnuReadyState.ok)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
             ' -2 is the mixed value Office returns for a range property when slides differ. Here
             ' it means the slides do not all share one entry effect.
@@ -366,7 +366,7 @@ Class AU2x8520
                 result.Message = Resources.GetStringValue("Html_Response_C")
 
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_C")
-                Return New ReadyState(ReadyState.EnuReadyState.ok)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' Only reached when every slide has the same effect. Any single effect other than 3846
@@ -376,7 +376,7 @@ Class AU2x8520
                 result.Message = Resources.GetStringValue("Html_Response_D")
 
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_D")
-                Return New ReadyState(ReadyState.EnuReadyState.ok)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             'Valider le type du son 
@@ -385,7 +385,7 @@ Class AU2x8520
                 result.Message = Resources.GetStringValue("Html_Response_F")
 
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_F")
-                Return New ReadyState(ReadyState.EnuReadyState.ok)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             'Valider le nom du son pour toutes les diapositives 
@@ -394,7 +394,7 @@ Class AU2x8520
                 result.Message = Resources.GetStringValue("Html_Response_B")
 
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
-                Return New ReadyState(ReadyState.EnuReadyState.ok)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             'valider que le son inserer est le meme pour toutes les diapositives 
@@ -412,7 +412,7 @@ Class AU2x8520
                     result.Message = Resources.GetStringValue("Html_Response_F")
 
                     Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_F")
-                    Return New ReadyState(ReadyState.EnuReadyState.ok)
+                    Return New ReadyState(ReadyState.EnuReadyState.Ok)
                 End If
             Next
             'VALIDER que le nom de cette effet de transition est bien le nom defini dans le resource manager
@@ -422,7 +422,7 @@ Class AU2x8520
                 result.Message = Resources.GetStringValue("Html_Response_E")
 
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_E")
-                Return New ReadyState(ReadyState.EnuReadyState.ok)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
 
@@ -464,7 +464,7 @@ Class AU2x8520
         Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
 
         'Fin de la trace
-        Return New ReadyState(ReadyState.EnuReadyState.ok)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
     End Function
 #End Region
@@ -481,15 +481,15 @@ Class AU2x8520
 
             '----------------------------------------------------------------------
             'Traitement en fonction du résultat obtenu
-            If rslt.ReadyState <> ReadyState.EnuReadyState.ok Then
+            If rslt.ReadyState <> ReadyState.EnuReadyState.Ok Then
 
                 ' On a save failure, the working and template folders are cleared before the
                 ' application settings are restored. If clearing fails, the method returns before
                 ' RestoreParamApplication runs.
-                If rslt.ReadyState = ReadyState.EnuReadyState.kosavefile Then
+                If rslt.ReadyState = ReadyState.EnuReadyState.Ko Then
                     'End tasks
                     Dim rsltClose = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Resources), Me.Paths.TemplateFolder(Resources), Resources)
-                    If rsltClose.ReadyState <> ReadyState.EnuReadyState.ok Then
+                    If rsltClose.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return rsltClose
                     End If
@@ -513,7 +513,7 @@ Class AU2x8520
 
             'Fermer certains fichiers si besoin
             rslt = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If rslt.ReadyState <> ReadyState.EnuReadyState.ok Then
+            If rslt.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return rslt
             End If
@@ -523,7 +523,7 @@ Class AU2x8520
 
             'Supprimez tous les fichiers restants dans le dossier de travail et le dossier "templates"
             rslt = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Resources), Me.Paths.TemplateFolder(Resources), Resources)
-            If rslt.ReadyState <> ReadyState.EnuReadyState.ok Then
+            If rslt.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return rslt
             End If
@@ -536,7 +536,7 @@ Class AU2x8520
             'Tache finales
             rslt = My.Component.TestComplete.FinalTasks(Resources, Me.Paths)
             ' Reached only if every earlier close and cleanup step returned Ok.
-            If rslt.ReadyState <> ReadyState.EnuReadyState.ok Then
+            If rslt.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return rslt
             End If

@@ -124,7 +124,7 @@ Friend Class AU2x8523
             Dim FolderInfosSourceDestination As New Plugin.Base.Component.FolderInfos
             With FolderInfosSourceDestination
                 .SourceFolder = Me.Paths.SourceFilePath
-                .DestinationFolder = Me.Paths.AssignedUnitInstanceData(Me.Resources)
+                .DestinationFolder = Me.Paths.WorkingFolder(Me.Resources)
             End With
             ' The source and destination names come from resources. The destination name is reused
             ' to open the file here and to find it again in PreTest.
@@ -379,9 +379,9 @@ Friend Class AU2x8523
                 ' A Warning closes the files in the instance and template folders before
                 ' returning. Any other non-Ok state skips that step. Both paths restore only the
                 ' application parameters and return the state unchanged.
-                If resultTestComplete.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Warning Then
+                If resultTestComplete.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
 
-                    Dim resultCloseFiles As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.AssignedUnitInstanceData(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+                    Dim resultCloseFiles As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If Not resultCloseFiles.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.Tracehelp.FinTrace(MyBase.GetType.ToString, "TestComplete")
                         Return resultCloseFiles
@@ -412,7 +412,7 @@ Friend Class AU2x8523
             My.Component.TestComplete.RestoreParamApplication(Me.userParameters)
 
             'close all files in Jalralor Template folder   
-            resultTestComplete = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.AssignedUnitInstanceData(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+            resultTestComplete = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
             If Not resultTestComplete.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(MyBase.GetType.ToString, "TestComplete")
                 Return resultTestComplete

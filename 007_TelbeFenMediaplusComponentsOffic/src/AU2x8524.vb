@@ -67,13 +67,13 @@ Friend Class AU2x8524
             'Vérification que l'application cible est bien installée
             Dim preInitState As AssignedUnit.ReadyState
             preInitState = My.Component.PreInit.isApplicationInstalled(MyBase.Resources)
-            If preInitState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If preInitState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(MyBase.GetType.ToString, "PreInit")
                 Return preInitState
             End If
             'Vérification que les boites de dialogues sont bien fermées
             preInitState = My.Component.PreInit.IsDialogBoxClosed(Me.Resources)
-            If preInitState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If preInitState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(MyBase.GetType.ToString, "PreInit")
                 Return preInitState
             End If
@@ -89,7 +89,7 @@ Friend Class AU2x8524
             ' userParameters is captured just before this call, and TestComplete restores it.
             ' The early returns above leave it unset.
             preInitState = My.Component.PreInit.FinalTasks(MyBase.Resources)
-            If preInitState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If preInitState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(MyBase.GetType.ToString, "PreInit")
                 Return preInitState
             End If
@@ -122,7 +122,7 @@ Friend Class AU2x8524
         Try
             'Vérification présence des fichiers templates et image
             Dim initState As AssignedUnit.ReadyState = My.Component.Init.CommonTasks(MyBase.Resources, Paths)
-            If initState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If initState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(MyBase.GetType.ToString, "Init")
                 Return initState
             End If
@@ -196,7 +196,7 @@ Friend Class AU2x8524
 
             'Passage au statut ON
             Dim initCompleteState As AssignedUnit.ReadyState = My.Component.InitComplete.FinalTasks(MyBase.Resources, Paths)
-            If initCompleteState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If initCompleteState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Trace debug
                 Tracehelp.FinTrace(MyBase.GetType.ToString, "InitComplete")
                 Return initCompleteState
@@ -229,7 +229,7 @@ Friend Class AU2x8524
 
             'Vérification présence des fichiers templates et image
             PreTestState = My.Component.PreTest.CommonTasks(MyBase.Resources)
-            If PreTestState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If PreTestState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(MyBase.GetType.ToString, "PreTest")
                 Return PreTestState
             End If
@@ -239,7 +239,7 @@ Friend Class AU2x8524
 
             'Traitement particulier de l'application cible (déclaration de l'objet présentation)
             PreTestState = My.Component.PreTest.GetPresentation(Resources, Paths, presentation, Resources.GetStringValue("File_DestinationName_1"))
-            If PreTestState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If PreTestState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(MyBase.GetType.ToString, "PreTest")
                 Return PreTestState
             End If
@@ -258,28 +258,28 @@ Friend Class AU2x8524
 
             'Vérification présence du fichier dans l'application cible
             PreTestState = My.Component.PreTest.IsPresentationActive(MyBase.Resources, presentation)
-            If PreTestState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If PreTestState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(MyBase.GetType.ToString, "PreTest")
                 Return PreTestState
             End If
 
             'Tag inséré par la ressource
             PreTestState = My.Component.PreTest.TagOk(Resources, presentation)
-            If PreTestState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If PreTestState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(MyBase.GetType.ToString, "PreTest")
                 Return PreTestState
             End If
 
             'Slides de la ressource
             PreTestState = My.Component.PreTest.SlidesOk(MyBase.Resources, presentation, 8)
-            If PreTestState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If PreTestState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(MyBase.GetType.ToString, "PreTest")
                 Return PreTestState
             End If
 
             'Passage au statut ON
             PreTestState = My.Component.PreTest.FinalTasks(Resources)
-            If PreTestState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If PreTestState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(MyBase.GetType.ToString, "PreTest")
                 Return PreTestState
             End If
@@ -341,7 +341,7 @@ Friend Class AU2x8524
                 Tracehelp.FinTrace(MyBase.GetType.ToString, "Test", "Html_Response_SRF")
                 ' This early return still runs the Finally below, so the animation tab and
                 ' pane are restored after a score of 0 too.
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             'La couleur du pointeur a changé, la ressource est OK
             result.Score = 100
@@ -368,7 +368,7 @@ Friend Class AU2x8524
             End If
         End Try
         Tracehelp.FinTrace(MyBase.GetType.ToString, "Test", "Ok")
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     'Méthode du TestComplete
@@ -379,12 +379,12 @@ Friend Class AU2x8524
             'Preliminaires
             Dim testCompleteState As AssignedUnit.ReadyState
             testCompleteState = My.Component.TestComplete.CommonTasks(MyBase.Resources)
-            If testCompleteState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If testCompleteState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On KO the exercise files are closed before the application settings are
                 ' restored. Other non-OK states only restore the settings and return.
-                If testCompleteState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.KO Then
+                If testCompleteState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim closeState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+                    If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         'Trace debug
                         Tracehelp.FinTrace(MyBase.GetType.ToString, "TestComplete")
                         Return closeState
@@ -403,7 +403,7 @@ Friend Class AU2x8524
 
             'Fermeture des autres fichiers actifs
             testCompleteState = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If testCompleteState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If testCompleteState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Trace debug
                 Tracehelp.FinTrace(MyBase.GetType.ToString, "TestComplete")
                 Return testCompleteState
@@ -414,7 +414,7 @@ Friend Class AU2x8524
 
             'Fermeture des fichiers des répertoires de la ressource
             testCompleteState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-            If testCompleteState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If testCompleteState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Trace debug
                 Tracehelp.FinTrace(MyBase.GetType.ToString, "TestComplete")
                 Return testCompleteState
@@ -426,7 +426,7 @@ Friend Class AU2x8524
 
             'Passage au statut ON
             testCompleteState = My.Component.TestComplete.FinalTasks(MyBase.Resources, Paths)
-            If testCompleteState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If testCompleteState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Trace debug
                 Tracehelp.FinTrace(MyBase.GetType.ToString, "TestComplete")
                 Return testCompleteState

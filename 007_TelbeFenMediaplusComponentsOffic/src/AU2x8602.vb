@@ -22,7 +22,7 @@ Friend Class AU2x8602
     End Enum
     Private userParameters As UserParameters
     Private listPresentationBeforePoint As New List(Of String)
-    Private presentation As PowerPoint.Presentation = Nothing
+    Private presentation As Microsoft.Office.Interop.PowerPoint.Presentation = Nothing
 
 
     ''' <summary>
@@ -60,7 +60,7 @@ Friend Class AU2x8602
             Dim state As AssignedUnit.ReadyState = My.Component.PreInit.isApplicationInstalled(Resources)
             ' Each non-ready state is returned at once, skipping the steps after it and the base
             ' PreInit.
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 'On lance une trace pour le suivi du code
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
@@ -70,7 +70,7 @@ Friend Class AU2x8602
 
             'Check if there is a dialog box. If yes, we cancel the AssignedUnit
             state = My.Component.PreInit.IsDialogBoxClosed(Resources)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 'On lance une trace pour le suivi du code
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
@@ -86,7 +86,7 @@ Friend Class AU2x8602
 
             'On effectue les tâches de fin du PreInit
             state = My.Component.PreInit.FinalTasks(Resources)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 'On lance une trace pour le suivi du code
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
@@ -139,7 +139,7 @@ Friend Class AU2x8602
             Dim state As AssignedUnit.ReadyState = My.Component.Init.CommonTasks(Resources, Paths)
             ' If the common tasks are not Ready, no files are copied and no presentation is
             ' created.
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 'On lance une trace pour le suivi du code
                 Tracehelp.FinTrace(Me.GetType.ToString, "Init")
@@ -150,7 +150,7 @@ Friend Class AU2x8602
             'File copying
             fInfos = New Client.Plugin.Base.Component.FolderInfos
             fInfos.SourceFolder = Paths.SourceFilePath
-            fInfos.DestinationFolder = Paths.UserFolder(Resources)
+            fInfos.DestinationFolder = Paths.WorkingFolder(Resources)
 
             ' Resources must define File_SourceName_1 to File_SourceName_7 and
             ' File_DestinationName_1 to File_DestinationName_7. All seven pairs are always added.
@@ -180,7 +180,7 @@ Friend Class AU2x8602
 
             ' The window is maximized only when a presentation was returned.
             If Not presentation Is Nothing Then
-                My.Component.ApplicationManager.Application.ActiveWindow.WindowState = PowerPoint.PpWindowState.ppWindowMaximized
+                My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Microsoft.Office.Interop.PowerPoint.PpWindowState.ppWindowMaximized
             End If
 
             'Save and set parameters we need for the A.U.
@@ -220,7 +220,7 @@ Friend Class AU2x8602
 #Region "InitComplete"
     Public Overrides Function InitComplete() As AssignedUnit.ReadyState
 
-        Dim cl As PowerPoint.CustomLayout = Nothing
+        Dim cl As Microsoft.Office.Interop.PowerPoint.CustomLayout = Nothing
 
         'On lance une trace pour le suivi du code
 
@@ -231,16 +231,16 @@ Friend Class AU2x8602
 
             ' The PpSlideLayout value is used as an index into CustomLayouts. ppLayoutTitle is 1,
             ' so this takes the first custom layout of the slide master.
-            cl = CType(CType(CType(My.Component.ApplicationManager.Application.ActiveWindow.Presentation, PowerPoint.Presentation).SlideMaster, PowerPoint.Master).CustomLayouts, PowerPoint.CustomLayouts).Item(PowerPoint.PpSlideLayout.ppLayoutTitle)
+            cl = CType(CType(CType(My.Component.ApplicationManager.Application.ActiveWindow.Presentation, Microsoft.Office.Interop.PowerPoint.Presentation).SlideMaster, Microsoft.Office.Interop.PowerPoint.Master).CustomLayouts, Microsoft.Office.Interop.PowerPoint.CustomLayouts).Item(Microsoft.Office.Interop.PowerPoint.PpSlideLayout.ppLayoutTitle)
             ' This relies on the active window still showing the presentation added in Init. The
             ' slide is inserted at position 1.
-            CType(CType(My.Component.ApplicationManager.Application.ActiveWindow.Presentation, PowerPoint.Presentation).Slides, PowerPoint.Slides).AddSlide(1, cl)
+            CType(CType(My.Component.ApplicationManager.Application.ActiveWindow.Presentation, Microsoft.Office.Interop.PowerPoint.Presentation).Slides, Microsoft.Office.Interop.PowerPoint.Slides).AddSlide(1, cl)
 
             My.Component.InitComplete.testSave = False
 
             Dim at As AssignedUnit.ReadyState = My.Component.InitComplete.FinalTasks(Resources, Paths)
             ' A non-ready final state is returned in place of the base InitComplete result.
-            If at.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If at.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 'On lance une trace pour le suivi du code
                 Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
@@ -288,7 +288,7 @@ Friend Class AU2x8602
 
             'On effectue les tâhes communes du pré-test
             Dim state As AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks(Resources)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 'On lance une trace pour le suivi du code
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
@@ -301,7 +301,7 @@ Friend Class AU2x8602
 
             'On effectue les tâches de fin du pré-test
             state = My.Component.PreTest.FinalTasks(Resources)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 'On lance une trace pour le suivi du code
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
@@ -336,7 +336,7 @@ Friend Class AU2x8602
 #Region "Test"
     Public Overrides Function Test(ByRef result As Result) As AssignedUnit.ReadyState
 
-        Dim listPresentation As New List(Of PowerPoint.Presentation)
+        Dim listPresentation As New List(Of Microsoft.Office.Interop.PowerPoint.Presentation)
         Dim presentationFound As Boolean = False
         'On lance une trace pour le suivi du code
         Tracehelp.DebutTrace(Me.GetType.ToString, "Test")
@@ -370,12 +370,12 @@ Friend Class AU2x8602
                 'On lance une trace pour le suivi du code
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
 
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' This loop variable is a local that hides the field of the same name. The field set
             ' in Init is not changed here.
-            For Each presentation As PowerPoint.Presentation In listPresentation
+            For Each presentation As Microsoft.Office.Interop.PowerPoint.Presentation In listPresentation
 
                 Try
                     ' Both sides of And are evaluated, so Slides(1).Shapes(2) is read even when
@@ -405,7 +405,7 @@ Friend Class AU2x8602
                 'On lance une trace pour le suivi du code
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
 
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             End If
 
@@ -432,7 +432,7 @@ Friend Class AU2x8602
         'On lance une trace pour le suivi du code
         Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
 
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 #End Region
 
@@ -448,16 +448,16 @@ Friend Class AU2x8602
 
             'On effectue les tâhes communes du post-test
             Dim state As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Resources)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' On NotApplicable, files in the user and template folders are still closed. On
                 ' every non-ready result, only the application parameters are restored before
                 ' returning; presentation parameters are not.
-                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.NotApplicable Then
+                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
 
                     ' A non-ready result here is returned before RestoreParamApplication runs.
-                    Dim st As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.UserFolder(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If st.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                    Dim st As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
+                    If st.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                         'On lance une trace pour le suivi du code
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
@@ -479,10 +479,10 @@ Friend Class AU2x8602
             ' absent from the Init list are closed, then other files. Application parameters are
             ' restored after that, and the folder files are closed last.
             My.Component.TestComplete.RestoreParamPresentation(userParameters)
-            My.Component.TestComplete.CloseNewFilesCreated(listPresentationBeforePoint, Paths.UserFolder(Resources))
+            My.Component.TestComplete.CloseNewFilesCreated(listPresentationBeforePoint, Paths.WorkingFolder(Resources))
 
             state = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 'On lance une trace pour le suivi du code
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
@@ -495,8 +495,8 @@ Friend Class AU2x8602
 
             My.Component.TestComplete.RestoreParamApplication(userParameters)
 
-            state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.UserFolder(Resources), Paths.TemplateFolder(Resources), Resources)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 'On lance une trace pour le suivi du code
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
@@ -509,7 +509,7 @@ Friend Class AU2x8602
 
             'On effectue les tâches de fin du post-test
             state = My.Component.TestComplete.FinalTasks(Resources,Paths)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 'On lance une trace pour le suivi du code
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")

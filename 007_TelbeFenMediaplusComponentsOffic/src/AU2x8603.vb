@@ -128,7 +128,7 @@ Partial Class AU2x8603
             myFolderInfos.SourceFolder = Me.Paths.SourceFilePath
             ' This is the same folder TestComplete passes to CloseAllFilesInJalralorFolders,
             ' so the copied file sits in the folder that gets cleaned up.
-            myFolderInfos.DestinationFolder = Me.Paths.Item(Me.Resources)
+            myFolderInfos.DestinationFolder = Me.Paths.WorkingFolder(Me.Resources)
             ' The destination name comes from the key File_DestinationName_1, which is also
             ' the key passed to openFile. Both keys must stay the same so that the copy and
             ' the opened file are one and the same.

@@ -7,7 +7,7 @@ Imports TelbeFen.Mediaplus.Client.Plugin.Interfaces.AssignedUnit
 Imports TelbeFen.Mediaplus.Components.Office.V2016.Powerpoint.AssignedUnits.Tools
 Imports System.Windows.Forms
 Imports TelbeFen.Mediaplus.Components.Office.V2016.Powerpoint.Component
-Imports TelbeFen.Mediaplus.Components.Office.V2016.Powerpoint.My.Component
+Imports TelbeFen.Mediaplus.Components.Office.V2016.Powerpoint.AssignedUnits.My.Component
 Imports TelbeFen.Mediaplus.Components.Office.V2016.Powerpoint.AssignedUnits.Tools.PowerPointHelp
 Imports TelbeFen.Mediaplus.Client.Plugin.Base.Component
 

@@ -76,14 +76,14 @@ Friend Class AU2x8605
 		Try
 			'----------------------------- Opération 1 : Vérification si l'application est installée ----------------------------'
 			Dim oReadyStateApplicationInstalled As ReadyState = My.Component.PreInit.isApplicationInstalled(Me.Resources)
-			If oReadyStateApplicationInstalled.ReadyState <> ReadyState.EnuReadyState.Yes Then
+			If oReadyStateApplicationInstalled.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
 				Return oReadyStateApplicationInstalled
 			End If
 
 			'----------------------------- Opération 2 : Vérifie si une  boite de dialogue est ouverte ----------------------------'
 			Dim oReadyStateDialogBoxClosed As ReadyState = My.Component.PreInit.IsDialogBoxClosed(Me.Resources)
-			If oReadyStateDialogBoxClosed.ReadyState <> ReadyState.EnuReadyState.Yes Then
+			If oReadyStateDialogBoxClosed.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
 				Return oReadyStateDialogBoxClosed
 			End If
@@ -97,7 +97,7 @@ Friend Class AU2x8605
 
 			'----------------------------- Opération finale --------------------------------'
 			Dim oReadyStateFinaltask = My.Component.PreInit.FinalTasks(Me.Resources)
-			If oReadyStateFinaltask.ReadyState <> ReadyState.EnuReadyState.Yes Then
+			If oReadyStateFinaltask.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
 				Return oReadyStateFinaltask
 			End If
@@ -130,7 +130,7 @@ Friend Class AU2x8605
 		Try
 			'----------------------------- Opérations communes findealgorithme ------------------------------------'
 			Dim oReadyStateCommonFDA As ReadyState = My.Component.Init.CommonTasks(Resources, Paths)
-			If oReadyStateCommonFDA.ReadyState <> ReadyState.EnuReadyState.Yes Then
+			If oReadyStateCommonFDA.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "Init")
 				Return oReadyStateCommonFDA
 			End If
@@ -204,7 +204,7 @@ Friend Class AU2x8605
 
 			'----------------------------- Opération finale --------------------------------'
 			Dim oReadyState = My.Component.InitComplete.FinalTasks(Me.Resources, Me.Paths)
-			If oReadyState.ReadyState <> ReadyState.EnuReadyState.Yes Then
+			If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
 				Return oReadyState
 			End If
@@ -238,7 +238,7 @@ Friend Class AU2x8605
 		Try
 			'----------------------------- Opérations communes ------------------------------------'
 			Dim oReadyState As ReadyState = My.Component.PreTest.CommonTasks(Me.Resources)
-			If oReadyState.ReadyState <> ReadyState.EnuReadyState.Yes Then
+			If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return oReadyState
 			End If
@@ -248,14 +248,14 @@ Friend Class AU2x8605
 
 			'----------------------------- Opération 2 : Y'a t'il une présentation -------------------------------------------'
 			oReadyState = Me.HasOnePresentationOpen
-			If oReadyState.ReadyState <> ReadyState.EnuReadyState.Yes Then
+			If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return oReadyState
 			End If
 
 			'----------------------------- Opération finale --------------------------------'
 			oReadyState = My.Component.PreTest.FinalTasks(Me.Resources)
-			If oReadyState.ReadyState <> ReadyState.EnuReadyState.Yes Then
+			If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return oReadyState
 			End If
@@ -303,7 +303,7 @@ Friend Class AU2x8605
 				result.Score = 0
 				result.Message = Me.Resources.GetStringValue("Html_Response_SRF")
 				Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-				Return New ReadyState(ReadyState.EnuReadyState.Yes)
+				Return New ReadyState(ReadyState.EnuReadyState.Ok)
 			End If
 
 			' Test 2 Vérifie que la présentation n'est pas déjà ouverte
@@ -329,7 +329,7 @@ Friend Class AU2x8605
 					result.Score = 0
 					result.Message = Me.Resources.GetStringValue("Html_Response_SRF")
 					Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-					Return New ReadyState(ReadyState.EnuReadyState.Yes)
+					Return New ReadyState(ReadyState.EnuReadyState.Ok)
 				End Try
 			End If
 
@@ -364,7 +364,7 @@ Friend Class AU2x8605
 				result.Score = 0
 				result.Message = Me.Resources.GetStringValue("Html_Response_SRF")
 				Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-				Return New ReadyState(ReadyState.EnuReadyState.Yes)
+				Return New ReadyState(ReadyState.EnuReadyState.Ok)
 			End If
 
 			' A full score is given only after the existence, open and caption checks have all
@@ -385,7 +385,7 @@ Friend Class AU2x8605
 
 		Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
 
-		Return New ReadyState(ReadyState.EnuReadyState.Yes)
+		Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
 	End Function
 
@@ -403,11 +403,11 @@ Friend Class AU2x8605
 			' When the common tasks do not return Yes, the application settings are still
 			' restored. The common-task state is then returned. Files in the working and
 			' template folders are closed first only when that state is No.
-			If oReadyState.ReadyState <> ReadyState.EnuReadyState.Yes Then
+			If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
 
-				If oReadyState.ReadyState = ReadyState.EnuReadyState.No Then
+				If oReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
 					oReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-					If oReadyState.ReadyState <> ReadyState.EnuReadyState.Yes Then
+					If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
 						Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
 						Return oReadyState
 					End If
@@ -428,7 +428,7 @@ Friend Class AU2x8605
 
 			'----------------------------- Opération 3 : Fermeture de toutes les autres présentations si elles sont ouvertes --------------------------------'
 			oReadyState = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-			If oReadyState.ReadyState <> ReadyState.EnuReadyState.Yes Then
+			If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
 				Return oReadyState
 			End If
@@ -438,7 +438,7 @@ Friend Class AU2x8605
 
 			'----------------------------- Opération 4 :Fermeture des applications ouvertes (documents, po, ...) --------------------------------'
 			oReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-			If oReadyState.ReadyState <> ReadyState.EnuReadyState.Yes Then
+			If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
 				Return oReadyState
 			End If
@@ -448,7 +448,7 @@ Friend Class AU2x8605
 
 			'----------------------------- Opération finale --------------------------------'
 			oReadyState = My.Component.TestComplete.FinalTasks(Me.Resources, Me.Paths)
-			If oReadyState.ReadyState <> ReadyState.EnuReadyState.Yes Then
+			If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
 				Return oReadyState
 			End If
@@ -497,7 +497,7 @@ Friend Class AU2x8605
 			End If
 
 			Tracehelp.FinTrace(Me.GetType.ToString, "HasOnePresentationOpen", "Ok")
-			Return New ReadyState(ReadyState.EnuReadyState.Yes)
+			Return New ReadyState(ReadyState.EnuReadyState.Ok)
 		Catch ex As WindowsApplicationException
 			Tracehelp.FinTrace(Me.GetType.ToString, "HasOnePresentationOpen")
 			Throw

@@ -35,7 +35,7 @@ Friend Class AU2x8606
 
 #Region "Déclaration des variables"
     Private userParameters As Tools.UserParameters
-    Private presentation As PowerPoint.Presentation = Nothing
+    Private presentation As Microsoft.Office.Interop.PowerPoint.Presentation = Nothing
 #End Region
 
 #Region "Propriétés"
@@ -137,7 +137,7 @@ Friend Class AU2x8606
             ' The source file is copied into the working folder and the learner works on that
             ' copy, never on the source.
             FolderManage.SourceFolder = Me.Paths.SourceFilePath
-            FolderManage.DestinationFolder = Me.Paths.WorkingFilePath(Me.Resources)
+            FolderManage.DestinationFolder = Me.Paths.WorkingFolder(Me.Resources)
 
             FileManage = New FileInfos(CType(Me.Resources, V1.ResourceManager).GetStringValue("File_SourceName_1"), CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
             FolderManage.FileInfosList.Add(FileManage)
@@ -349,7 +349,7 @@ Friend Class AU2x8606
             ' When CommonTasks asks to stop, files are closed only for Break. For any non-Ok
             ' state, the learner's application settings are restored before returning.
             If Resultat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                If Resultat.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Break Then
+                If Resultat.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim oResultat As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If oResultat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
@@ -415,7 +415,7 @@ Friend Class AU2x8606
     ''' obtenir l'état de la propriété
     ''' </summary>
     ''' <remarks></remarks>
-    Private Function GetPropertyContentState(ByVal presentation As PowerPoint.Presentation) As String
+    Private Function GetPropertyContentState(ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation) As String
         Tracehelp.DebutTrace(Me.GetType().ToString(), "GetPropertyContentState")
         Dim oPropertyList As Object
         Dim oProperty As Object

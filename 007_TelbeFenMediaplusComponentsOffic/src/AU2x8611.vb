@@ -6,7 +6,7 @@ Imports TelbeFen.Mediaplus.Components.Office.V2016.Powerpoint.AssignedUnits.Tool
 ''' Test and TestComplete in turn.
 ''' </summary>
 Friend Class AU2x8611
-    Inherits TelbeFen.Mediaplus.Components.Office.V2016.Powerpoint.AssignedUnitModel
+    Inherits AssignedUnitModel
 
     Private userParameters As Tools.UserParameters
     ''' <summary>
@@ -154,7 +154,7 @@ Friend Class AU2x8611
 
             Dim oFolderInfos As New Client.Plugin.Base.Component.FolderInfos
             oFolderInfos.SourceFolder = Me.Paths.SourceFilePath
-            oFolderInfos.DestinationFolder = Me.Paths.WorkingFilePath(Me.Resources)
+            oFolderInfos.DestinationFolder = Me.Paths.WorkingFolder(Me.Resources)
             oFileInfos = New Client.Plugin.Base.Component.FileInfos( _
               Me.Resources.GetStringValue("File_SourceName_1"), _
               Me.Resources.GetStringValue("File_DestinationName_1"))
@@ -445,7 +445,7 @@ Friend Class AU2x8611
                 If readyState.ReadyState = 0 Then
 
                     Dim closeReadyState As Client.Plugin.Base.AssignedUnit.ReadyState
-                    closeReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFilePath(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)
+                    closeReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)
                     ' If closing fails, its state is returned and RestoreParamApplication is not
                     ' called on this path.
                     If closeReadyState.ReadyState <> 1 Then
@@ -480,7 +480,7 @@ Friend Class AU2x8611
             My.Component.TestComplete.RestoreParamApplication(userParameters)
             ' On this path the application parameters are restored before the folder files are
             ' closed. The early-exit path above closes first and restores after.
-            readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFilePath(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)
+            readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)
             If readyState.ReadyState <> 1 Then
                 FinTrace(Me.GetType.ToString, "TestComplete")
                 Return readyState

@@ -101,7 +101,7 @@ Class AU2x888004
 
    ' Any state other than Ready is handed back unchanged, which skips both the container and the
    ' base PreInit.
-   If loResult.ReadyState <> ReadyState.EnuReadyState.Ready Then
+   If loResult.ReadyState <> ReadyState.EnuReadyState.Ok Then
     Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
     Return loResult
    End If
@@ -208,12 +208,12 @@ Class AU2x888004
   Return MyBase.PreTest()
  End Function
 
- Public Overrides Function Test(ByRef result As Interfaces.AssignedUnit.Result) As ReadyState
+ Public Overrides Function Test(ByRef result As Client.Plugin.Interfaces.AssignedUnit.Result) As ReadyState
   Tools.Tracehelp.DebutTrace(Me.GetType.ToString, "Test")
 
   Try
    ' Any Result passed in is replaced, so the caller always gets a new object.
-   result = New Interfaces.AssignedUnit.Result
+   result = New Client.Plugin.Interfaces.AssignedUnit.Result
    ' The page variable Bravo decides the score: True gives 100, while False or Nothing gives 0. A
    ' value CBool cannot convert throws and is reported as the test error below.
    result.Score = If(CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "Bravo")), 100, 0)
@@ -242,7 +242,7 @@ Class AU2x888004
   Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
   ' Ready is returned whether the learner passed or failed; the outcome is carried only in
   ' result.Score.
-  Return New ReadyState(ReadyState.EnuReadyState.Ready)
+  Return New ReadyState(ReadyState.EnuReadyState.Ok)
  End Function
 
  ''' <summary>

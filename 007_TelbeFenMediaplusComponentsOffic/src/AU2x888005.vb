@@ -234,13 +234,13 @@ Friend Class AU2x888005
     ''' <history>
     ''' 	05/07/2013	Creé
     ''' </history>
-    Public Overrides Function Test(ByRef result As Interfaces.AssignedUnit.Result) As AssignedUnit.ReadyState
+    Public Overrides Function Test(ByRef result As Client.Plugin.Interfaces.AssignedUnit.Result) As AssignedUnit.ReadyState
         ' Scoring is all or nothing: a true answer gives 100 and anything else gives 0.
         Tools.Tracehelp.DebutTrace(Me.GetType.ToString, "Test")
         Try
             ' A new Result replaces whatever the caller passed in, so no earlier score or
             ' message carries over.
-            result = New Interfaces.AssignedUnit.Result
+            result = New Client.Plugin.Interfaces.AssignedUnit.Result
             ' Reads the animation's Bravo variable through the container. A Nothing return
             ' converts to False and scores 0. A value CBool cannot convert throws and is
             ' reported with the test error code.

@@ -79,7 +79,7 @@ Friend Class AU2x888007
         Dim localcommon As New Tools.Common
         ' Every exit path below calls FinTrace, so each DebutTrace stays paired even when an
         ' exception leaves the method.
-        DebutTrace(Me.GetType.ToString, "PreInit")
+        Tracehelp.DebutTrace(Me.GetType.ToString, "PreInit")
         Try
 
             ' Builds the same URL as Init: the base animated URI, then the reference folder,
@@ -89,8 +89,8 @@ Friend Class AU2x888007
 
             ' When the file is missing, the check's own state is returned before the viewer is
             ' created and without calling MyBase.PreInit.
-            If (localReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
-                FinTrace(Me.GetType.ToString, "PreInit")
+            If (localReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
+                Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return localReadyState
             End If
 
@@ -102,7 +102,7 @@ Friend Class AU2x888007
         Catch excep As WindowsApplicationException
             ' Errors that already carry a number are rethrown with Throw, so their number and
             ' stack trace stay intact.
-            FinTrace(Me.GetType.ToString, "PreInit")
+            Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
             Throw
 
         Catch excep As Exception
@@ -111,85 +111,85 @@ Friend Class AU2x888007
             Dim ex As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, excep)
             ex.ErrorNumber = enuexceptionnumber.AU2x888007_preinit_error
             Trace.TraceError("Error : " & ex.ToString)
-            FinTrace(Me.GetType.ToString, "PreInit")
+            Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
             Throw ex
 
         End Try
-        FinTrace(Me.GetType.ToString, "PreInit")
+        Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
         Return MyBase.PreInit()
     End Function
 
     Public Overrides Function Init() As Client.Plugin.Base.AssignedUnit.ReadyState
         Dim localcommon As New Tools.Common
-        DebutTrace(Me.GetType.ToString, "Init")
+        Tracehelp.DebutTrace(Me.GetType.ToString, "Init")
         Try
             ' Needs the viewer created in PreInit; without it, this call fails and is reported
             ' as the init error.
             ApplicationManager.HtmlContainer.SetContentPath(localcommon.CombineUrl(Paths.BaseAnimatedAusUri, New String() {Resources.GetStringValue("Var_AnimComp_Reference"), Resources.GetStringValue("HtmlContainer_FileName")}))
 
         Catch excep As WindowsApplicationException
-            FinTrace(Me.GetType.ToString, "Init")
+            Tracehelp.FinTrace(Me.GetType.ToString, "Init")
             Throw
 
         Catch excep As Exception
             Dim ex As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, excep)
             ex.ErrorNumber = enuexceptionnumber.AU2x888007_init_error
             Trace.TraceError("Error : " & ex.ToString)
-            FinTrace(Me.GetType.ToString, "Init")
+            Tracehelp.FinTrace(Me.GetType.ToString, "Init")
             Throw ex
 
         Finally
             localcommon = Nothing
         End Try
-        FinTrace(Me.GetType.ToString, "Init")
+        Tracehelp.FinTrace(Me.GetType.ToString, "Init")
         Return MyBase.Init()
     End Function
 
     Public Overrides Function InitComplete() As Client.Plugin.Base.AssignedUnit.ReadyState
-        DebutTrace(Me.GetType.ToString, "InitComplete")
+        Tracehelp.DebutTrace(Me.GetType.ToString, "InitComplete")
         Try
             ' Set through the type rather than an instance, so any other code reading this
             ' member sees the value.
             My.Component.InitComplete.testSave = False
 
         Catch excep As WindowsApplicationException
-            FinTrace(Me.GetType.ToString, "InitComplete")
+            Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
             Throw
 
         Catch excep As Exception
             Dim ex As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, excep)
             ex.ErrorNumber = enuexceptionnumber.AU2x888007_initcomplete_error
             Trace.TraceError("Error : " & ex.ToString)
-            FinTrace(Me.GetType.ToString, "InitComplete")
+            Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
             Throw ex
 
         End Try
-        FinTrace(Me.GetType.ToString, "InitComplete")
+        Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
         Return MyBase.InitComplete()
     End Function
 
     Public Overrides Function PreTest() As Client.Plugin.Base.AssignedUnit.ReadyState
-        DebutTrace(Me.GetType.ToString, "PreTest")
+        Tracehelp.DebutTrace(Me.GetType.ToString, "PreTest")
         Try
         Catch excep As WindowsApplicationException
-            FinTrace(Me.GetType.ToString, "PreTest")
+            Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw
 
         Catch excep As Exception
             Dim ex As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, excep)
             ex.ErrorNumber = enuexceptionnumber.AU2x888007_pretest_error
             Trace.TraceError("Error : " & ex.ToString)
-            FinTrace(Me.GetType.ToString, "PreTest")
+            Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw ex
 
         End Try
-        FinTrace(Me.GetType.ToString, "PreTest")
+        Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
 
         Return MyBase.PreTest()
     End Function
 
     Public Overrides Function Test(ByRef result As Client.Plugin.Interfaces.AssignedUnit.Result) As Client.Plugin.Base.AssignedUnit.ReadyState
-        DebutTrace(Me.GetType.ToString, "Test")
+        Tracehelp.DebutTrace(Me.GetType.ToString, "Test")
         Try
             ' result is ByRef, so the caller's object is replaced even if a later line throws.
             result = New Client.Plugin.Interfaces.AssignedUnit.Result
@@ -206,42 +206,42 @@ Friend Class AU2x888007
             End If
 
         Catch excep As WindowsApplicationException
-            FinTrace(Me.GetType.ToString, "Test")
+            Tracehelp.FinTrace(Me.GetType.ToString, "Test")
             Throw
 
         Catch excep As Exception
             Dim ex As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, excep)
             ex.ErrorNumber = enuexceptionnumber.AU2x888007_test_error
             Trace.TraceError("Error : " & ex.ToString)
-            FinTrace(Me.GetType.ToString, "Test")
+            Tracehelp.FinTrace(Me.GetType.ToString, "Test")
             Throw ex
 
         End Try
-        FinTrace(Me.GetType.ToString, "Test", "Ok")
+        Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
         ' Returns Ready directly instead of calling MyBase.Test.
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
     Public Overrides Function TestComplete() As Client.Plugin.Base.AssignedUnit.ReadyState
-        DebutTrace(Me.GetType.ToString, "TestComplete")
+        Tracehelp.DebutTrace(Me.GetType.ToString, "TestComplete")
         Try
             ' Closes the viewer opened in PreInit.
             ApplicationManager.CloseHtmlContainer()
         Catch excep As WindowsApplicationException
-            FinTrace(Me.GetType.ToString, "TestComplete")
+            Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw
 
         Catch excep As Exception
             Dim ex As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, excep)
             ex.ErrorNumber = enuexceptionnumber.AU2x888007_testcomplete_error
             Trace.TraceError("Error : " & ex.ToString)
-            FinTrace(Me.GetType.ToString, "TestComplete")
+            Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw ex
 
         End Try
 
-        FinTrace(Me.GetType.ToString, "TestComplete")
+        Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete()
     End Function
 

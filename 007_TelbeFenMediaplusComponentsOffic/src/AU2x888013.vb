@@ -68,7 +68,7 @@ Friend Class AU2x888013
                                     Resources.GetStringValue("HtmlContainer_FileName")), Resources)
             ' On a not-ready state MyBase.PreInit is skipped, and the file check's state goes
             ' back to the caller unchanged.
-            If enuReady.ReadyState <> Mp.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If enuReady.ReadyState <> Mp.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Call Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return enuReady
             End If
@@ -214,7 +214,7 @@ Friend Class AU2x888013
         Call Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
 
         ' Ready is returned directly, and MyBase.Test is never called.
-        Return New Mp.Base.AssignedUnit.ReadyState(Mp.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New Mp.Base.AssignedUnit.ReadyState(Mp.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 

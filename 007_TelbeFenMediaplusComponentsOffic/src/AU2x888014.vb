@@ -68,7 +68,7 @@ Friend Class AU2x888014
                                     Resources.GetStringValue("HtmlContainer_FileName")), Resources)
             ' When the state is not Ready, MyBase.PreInit does not run, and the state from the
             ' check is returned as it came.
-            If enuReady.ReadyState <> Mp.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If enuReady.ReadyState <> Mp.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Call Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return enuReady
             End If
@@ -214,7 +214,7 @@ Friend Class AU2x888014
         Call Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
 
         ' Ready is returned directly, and MyBase.Test is never called.
-        Return New Mp.Base.AssignedUnit.ReadyState(Mp.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New Mp.Base.AssignedUnit.ReadyState(Mp.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 

@@ -69,7 +69,7 @@ Class AU2x888015
             ' would load a page other than the one checked. A not-ready state returns early,
             ' skipping container creation and the base PreInit.
             Dim PreInitReadyState As AssignedUnit.ReadyState = My.Component.PreInit.IsHtmlFileExist(sharedComponent.CombineUrl(Me.Paths.BaseAnimatedAusUri, Me.Resources.GetStringValue("Var_AnimComp_Reference"), Me.Resources.GetStringValue("HtmlContainer_FileName")), Me.Resources)
-            If PreInitReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ready Then
+            If PreInitReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(MyBase.GetType.ToString(), "PreInit")
                 Return PreInitReadyState
             End If
@@ -194,7 +194,7 @@ Class AU2x888015
         Tracehelp.FinTrace(MyBase.GetType.ToString(), "Test", "Ok")
         ' Unlike the other phases, Test returns ready itself instead of calling the base
         ' method.
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As AssignedUnit.ReadyState

@@ -51,7 +51,7 @@ Friend Class AU2x888001
          loReady = My.Component.PreInit.IsHtmlFileExist(loTools.CombineUrl(Paths.BaseAnimatedAusUri, Me.Resources.GetStringValue("Var_AnimComp_Reference"), Me.Resources.GetStringValue("HtmlContainer_FileName")), Me.Resources)
          ' A state other than Ready is passed back unchanged. In that case the container is not
          ' initialized and MyBase.PreInit is not called.
-         If loReady.ReadyState <> ReadyState.EnuReadyState.Ready Then
+         If loReady.ReadyState <> ReadyState.EnuReadyState.Ok Then
             Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
             Return loReady
          End If
@@ -162,7 +162,7 @@ Friend Class AU2x888001
          Throw loEx
       End Try
       Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-      Return New ReadyState(ReadyState.EnuReadyState.Ready)
+      Return New ReadyState(ReadyState.EnuReadyState.Ok)
    End Function
 
    Public Overrides Function TestComplete() As ReadyState
@@ -257,7 +257,7 @@ Friend Class AU2x888002
          ' Same rule as AU2x888001: this URL must match the one built in Init. A state other than
          ' Ready is returned before the container is created.
          loReady = My.Component.PreInit.IsHtmlFileExist(loTools.CombineUrl(Paths.BaseAnimatedAusUri, Me.Resources.GetStringValue("Var_AnimComp_Reference"), Me.Resources.GetStringValue("HtmlContainer_FileName")), Me.Resources)
-         If loReady.ReadyState <> ReadyState.EnuReadyState.Ready Then
+         If loReady.ReadyState <> ReadyState.EnuReadyState.Ok Then
             Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
             Return loReady
          End If
@@ -356,7 +356,7 @@ Friend Class AU2x888002
          Throw loEx
       End Try
       Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-      Return New ReadyState(ReadyState.EnuReadyState.Ready)
+      Return New ReadyState(ReadyState.EnuReadyState.Ok)
    End Function
 
    Public Overrides Function TestComplete() As ReadyState

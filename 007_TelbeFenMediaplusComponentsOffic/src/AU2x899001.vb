@@ -80,7 +80,7 @@ Friend Class AU2x899001
 
             ' Stops before the HTML container is created when the page is missing, and returns the
             ' non-OK state to the caller.
-            If readyState.ReadyState <> AU_ReadyState.EnuReadyState.OK Then Return readyState
+            If readyState.ReadyState <> AU_ReadyState.EnuReadyState.Ok Then Return readyState
 
             My.Component.ApplicationManager.InitHtmlContainer(Resources.Title)
 
@@ -266,7 +266,7 @@ Friend Class AU2x899001
         Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
         ' Returns OK itself instead of calling MyBase.Test, so a result is reported even with a
         ' score of 0.
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(AU_ReadyState.EnuReadyState.OK)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(AU_ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState

@@ -58,7 +58,7 @@ Friend Class AU2x899002
 
             ' Any state other than Ready is handed back unchanged, and the HTML container is not
             ' reset.
-            If riReadStateChekingFileReference.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If riReadStateChekingFileReference.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return riReadStateChekingFileReference
             End If
 
@@ -90,7 +90,7 @@ Friend Class AU2x899002
             ' The archive is copied from the Anims source folder into a destination folder named
             ' after Var_MES_Reference.
             pioFolderInfos.SourceFolder = Path.Combine(Paths.SourceFilePath, "Anims")
-            pioFolderInfos.DestinationFolder = Path.Combine(Paths.Item(Resources), Resources.GetStringValue("Var_MES_Reference"))
+            pioFolderInfos.DestinationFolder = Path.Combine(Paths.WorkingFolder(Resources), Resources.GetStringValue("Var_MES_Reference"))
             Dim pioFileInfos As New FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
             pioFolderInfos.FileInfosList.Add(pioFileInfos)
             FileSystem.FileCopy(pioFolderInfos, False)
@@ -201,7 +201,7 @@ Friend Class AU2x899002
 
         Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
         ' Ready is returned for both scores. Pass or fail is carried only by result.
-        Return New ReadyState(ReadyState.EnuReadyState.Ready)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As ReadyState
@@ -216,7 +216,7 @@ Friend Class AU2x899002
             Try
                 My.Component.TestComplete.CloseExplorerWindow(Resources)
                 'Suppression des fichiers temporaires
-                FileSystem.EmptyTheFolder(Paths.Item(Resources))
+                FileSystem.EmptyTheFolder(Paths.WorkingFolder(Resources))
             Catch vioErr As Exception
                 ' Affichage message fermer l'explorerateur
                 vioMessageBox.Message = Resources.GetStringValue("General_Message_AP")

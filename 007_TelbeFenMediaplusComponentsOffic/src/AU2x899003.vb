@@ -44,7 +44,7 @@ Friend Class AU2x899003
 
 #Region " Méthodes "
     Public Overrides Function PreInit() As AssignedUnit.ReadyState
-        DebutTrace(Me.GetType().ToString, "PreInit")
+        Tracehelp.DebutTrace(Me.GetType().ToString, "PreInit")
         Try
 
 
@@ -66,22 +66,22 @@ Friend Class AU2x899003
 
 
         Catch ex As WindowsApplicationException
-            FinTrace(Me.GetType().ToString, "PreInit")
+            Tracehelp.FinTrace(Me.GetType().ToString, "PreInit")
             Throw
         Catch ex As Exception
             Dim wex As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType().ToString, ex)
             wex.ErrorNumber = enuExceptionNumber.AU2x899003_preinit_error
             Trace.TraceError("Error : " & wex.ToString())
-            FinTrace(Me.GetType().ToString, "PreInit")
+            Tracehelp.FinTrace(Me.GetType().ToString, "PreInit")
             Throw wex
         End Try
-        FinTrace(Me.GetType().ToString, "PreInit")
+        Tracehelp.FinTrace(Me.GetType().ToString, "PreInit")
         Return MyBase.PreInit()
 
     End Function
 
     Public Overrides Function Init() As AssignedUnit.ReadyState
-        DebutTrace(Me.GetType().ToString, "Init")
+        Tracehelp.DebutTrace(Me.GetType().ToString, "Init")
         Dim fi As Base.Component.FolderInfos
         Dim fil As Base.Component.FileInfos
         Try
@@ -104,65 +104,65 @@ Friend Class AU2x899003
                 Resources.GetStringValue("Var_MES_Reference"), _
                 Resources.GetBaseStringValue("HtmlContainer_FileName_MES")))
         Catch ex As WindowsApplicationException
-            FinTrace(Me.GetType().ToString, "Init")
+            Tracehelp.FinTrace(Me.GetType().ToString, "Init")
             Throw
         Catch ex As Exception
             Dim wex As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString, ex)
             wex.ErrorNumber = enuExceptionNumber.AU2x899003_init_error
             Trace.TraceError("Error : " & wex.ToString())
-            FinTrace(Me.GetType().ToString, "Init")
+            Tracehelp.FinTrace(Me.GetType().ToString, "Init")
             Throw wex
         Finally
             ' This runs on both the success and failure paths.
             fi = Nothing
             fil = Nothing
         End Try
-        FinTrace(Me.GetType().ToString, "Init")
+        Tracehelp.FinTrace(Me.GetType().ToString, "Init")
         Return MyBase.Init()
     End Function
 
 
     Public Overrides Function InitComplete() As AssignedUnit.ReadyState
-        DebutTrace(Me.GetType().ToString, "InitComplete")
+        Tracehelp.DebutTrace(Me.GetType().ToString, "InitComplete")
         Try
 
             My.Component.InitComplete.testSave = False
 
         Catch ex As WindowsApplicationException
-            FinTrace(Me.GetType().ToString, "InitComplete")
+            Tracehelp.FinTrace(Me.GetType().ToString, "InitComplete")
             Throw
         Catch ex As Exception
             Dim wex As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString, ex)
             wex.ErrorNumber = enuExceptionNumber.AU2x899003_initcomplete_error
             Trace.TraceError("Error : " & wex.ToString())
-            FinTrace(Me.GetType().ToString, "InitComplete")
+            Tracehelp.FinTrace(Me.GetType().ToString, "InitComplete")
             Throw wex
         End Try
-        FinTrace(Me.GetType().ToString, "InitComplete")
+        Tracehelp.FinTrace(Me.GetType().ToString, "InitComplete")
         Return MyBase.InitComplete()
     End Function
 
 
     Public Overrides Function PreTest() As AssignedUnit.ReadyState
-        DebutTrace(Me.GetType().ToString, "PreTest")
+        Tracehelp.DebutTrace(Me.GetType().ToString, "PreTest")
         Try
 
         Catch ex As WindowsApplicationException
-            FinTrace(Me.GetType().ToString, "PreTest")
+            Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
             Throw
         Catch ex As Exception
             Dim wex As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType().ToString, ex)
             wex.ErrorNumber = enuExceptionNumber.AU2x899003_pretest_error
             Trace.TraceError("Error : " & wex.ToString())
-            FinTrace(Me.GetType().ToString, "PreTest")
+            Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
             Throw wex
         End Try
-        FinTrace(Me.GetType().ToString, "PreTest")
+        Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
         Return MyBase.PreTest()
     End Function
 
     Public Overrides Function Test(ByRef result As Interfaces.AssignedUnit.Result) As Base.AssignedUnit.ReadyState
-        DebutTrace(Me.GetType().ToString, "Test")
+        Tracehelp.DebutTrace(Me.GetType().ToString, "Test")
         Try
             ' Because result is ByRef, the caller's object is replaced on each call.
             result = New Interfaces.AssignedUnit.Result
@@ -196,24 +196,24 @@ Friend Class AU2x899003
             End If
 
         Catch ex As WindowsApplicationException
-            FinTrace(Me.GetType().ToString, "Test")
+            Tracehelp.FinTrace(Me.GetType().ToString, "Test")
             Throw
         Catch ex As Exception
             Dim wex As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType().ToString, ex)
             wex.ErrorNumber = enuExceptionNumber.AU2x899003_test_error
             Trace.TraceError("Error : " & wex.ToString())
-            FinTrace(Me.GetType().ToString, "Test")
+            Tracehelp.FinTrace(Me.GetType().ToString, "Test")
             Throw wex
         End Try
         ' The state is Ok whether or not the learner succeeded. Pass or fail is carried only
         ' in result.Score.
-        FinTrace(Me.GetType().ToString, "Test", "Ok")
+        Tracehelp.FinTrace(Me.GetType().ToString, "Test", "Ok")
         Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As AssignedUnit.ReadyState
         Dim mbc As New Base.V1.Forms.MessageBoxContent()
-        DebutTrace(Me.GetType().ToString, "TestComplete")
+        Tracehelp.DebutTrace(Me.GetType().ToString, "TestComplete")
         Try
             ' A failure here does not raise an error. It returns Proceed with a warning
             ' message box, and CloseHtmlContainer and MyBase.TestComplete are skipped.
@@ -227,23 +227,23 @@ Friend Class AU2x899003
                 mbc.Title = Resources.GetStringValue("MessageBox_Title_Warning")
                 mbc.Buttons = MessageBoxButtons.OK
                 mbc.Icon = MessageBoxIcon.Warning
-                FinTrace(Me.GetType().ToString, "TestComplete", "ShowDialogAndWaitForManualAction")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Proceed, mbc)
+                Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete", "ShowDialogAndWaitForManualAction")
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok, mbc)
             End Try
             ' The container is closed only after the window has closed and the folder has been
             ' emptied.
             My.Component.ApplicationManager.CloseHtmlContainer()
         Catch ex As WindowsApplicationException
-            FinTrace(Me.GetType().ToString, "TestComplete")
+            Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
             Throw
         Catch ex As Exception
             Dim wex As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType().ToString, ex)
             wex.ErrorNumber = enuExceptionNumber.AU2x899003_testcomplete_error
             Trace.TraceError("Error : " & wex.ToString())
-            FinTrace(Me.GetType().ToString, "TestComplete")
+            Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
             Throw wex
         End Try
-        FinTrace(Me.GetType().ToString, "TestComplete")
+        Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
         Return MyBase.TestComplete()
     End Function
 #End Region

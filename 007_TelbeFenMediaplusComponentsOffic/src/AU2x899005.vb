@@ -14,7 +14,7 @@ Imports EEP_BASEV1 = TelbeFen.Mediaplus.Client.Plugin.Base.V1
 ''' and TestComplete closes the viewer and empties the temporary folder.
 ''' </summary>
 Friend Class AU2x899005
-    Inherits EEP_BASE.V1.AssignedUnitModel
+    Inherits AssignedUnitModel
 
 
     ''' <summary>
@@ -32,9 +32,9 @@ Friend Class AU2x899005
 
     Dim Common As New TelbeFen.Mediaplus.Components.Office.V2016.Powerpoint.AssignedUnits.Tools.Common
 
-    Public Overrides ReadOnly Property Type() As Client.Plugin.Base.V1.AssignedUnitModel.enuAuType
+    Public Overrides ReadOnly Property Type() As AssignedUnitModel.enuAuType
         Get
-            Return EEP_BASE.V1.AssignedUnitModel.enuAuType.Html
+            Return AssignedUnitModel.enuAuType.Html
         End Get
     End Property
 
@@ -70,7 +70,7 @@ Friend Class AU2x899005
             ' non-success state is returned as is, before the container is initialised and
             ' without calling MyBase.PreInit.
             Dim rs As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.PreInit.IsHtmlFileExist(Common.CombineUrl(Me.Paths.BaseAnimatedAusUri, New String() {Me.Resources.GetStringValue("Var_MES_Reference"), Resources.GetStringValue("HtmlContainer_FileName_MES")}), Me.Resources)
-            If rs.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If rs.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return rs
             End If
             My.Component.ApplicationManager.InitHtmlContainer(Resources.Title)
@@ -210,7 +210,7 @@ Friend Class AU2x899005
         EEP_TLS.Tracehelp.FinTrace(MyName, "Test", "Ok")
         ' Success is returned directly, so MyBase.Test is never called once the score has been
         ' set.
-        Return New EEP_BASE.AssignedUnit.ReadyState(EEP_BASE.AssignedUnit.ReadyState.EnuReadyState.Success)
+        Return New EEP_BASE.AssignedUnit.ReadyState(EEP_BASE.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As EEP_BASE.AssignedUnit.ReadyState

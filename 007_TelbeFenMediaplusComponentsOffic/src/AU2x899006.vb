@@ -385,7 +385,7 @@ Friend Class AU2x899006
 				ObjMessageBoxContent.Buttons = MessageBoxButtons.OK
 				ObjMessageBoxContent.Icon = MessageBoxIcon.Warning
 				Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete", "ShowDialogAndWaitForManualAction")
-				Return (New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ManualWorkActionNeeded, ObjMessageBoxContent))
+				Return (New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction, ObjMessageBoxContent))
 			End Try
 
 			' This is reached only after cleanup succeeded. An error here goes to the outer

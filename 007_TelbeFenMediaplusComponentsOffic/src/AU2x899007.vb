@@ -78,7 +78,7 @@ Friend Class AU2x899007
 
             ' When the page is missing or not ready, that state is returned as is, and neither
             ' the container nor MyBase.PreInit is run.
-            If oResult.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If oResult.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Return oResult
             End If
             ' Lance le HTMLContaier qui affiche le fichier pointé par l’URI contenues dans le fichier ressourceManager.xml
@@ -265,7 +265,7 @@ Friend Class AU2x899007
 
         ' Ready is returned whether the learner passed or failed, and the outcome is carried
         ' only by result.
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As AssignedUnit.ReadyState
@@ -295,7 +295,7 @@ Friend Class AU2x899007
                 oMsgContent.Icon = Windows.Forms.MessageBoxIcon.Exclamation
 
                 Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete", "ShowDialogAndWaitForManualAction")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.ManualCheckToBeDone, oMsgContent)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.ShowDialogAndWaitForManualAction, oMsgContent)
 
             End Try
             ' The container is closed only after the cleanup succeeded.

@@ -57,7 +57,7 @@ Friend Class AU2x899008
             Dim reageState As AssignedUnit.ReadyState = My.Component.PreInit.IsHtmlFileExist(Common.CombineUrl(Me.Paths.BaseAnimatedAusUri, {Me.Resources.GetStringValue("Var_MES_Reference"), Me.Resources.GetStringValue("HtmlContainer_FileName_MES")}), Resources)
             ' When the page is missing, the non-Ready state is returned at once and the
             ' container is not initialised. Init and Test both use that container.
-            If reageState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If reageState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Le fichier n'est pas present
                 Return reageState
             Else
@@ -87,22 +87,22 @@ Friend Class AU2x899008
 #Region "Init"
     Public Overrides Function Init() As AssignedUnit.ReadyState
         Tracehelp.DebutTrace(Me.GetType.ToString, "Init")
-        Dim HtmlFolderInfos As Component.FolderInfos
-        Dim fileinfos As Component.FileInfos
+        Dim HtmlFolderInfos As Client.Plugin.Base.Component.FolderInfos
+        Dim fileinfos As Client.Plugin.Base.Component.FileInfos
 
         Try
             'Copie les fichiers de la fonction
-            HtmlFolderInfos = New Component.FolderInfos()
+            HtmlFolderInfos = New Client.Plugin.Base.Component.FolderInfos()
             ' The archive comes from the Anims folder under the source path and is unpacked
             ' into the reference subfolder. The URL loaded afterwards points at that extracted
             ' content, so copy and extraction must come first.
             HtmlFolderInfos.SourceFolder = IO.Path.Combine(Me.Paths.SourceFilePath, "Anims")
             HtmlFolderInfos.DestinationFolder = IO.Path.Combine(Me.Paths(Resources), Me.Resources.GetStringValue("Var_MES_Reference"))
-            fileinfos = New Component.FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
+            fileinfos = New Client.Plugin.Base.Component.FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
             HtmlFolderInfos.FileInfosList.Add(fileinfos)
-            Component.FileSystem.FileCopy(HtmlFolderInfos, False)
+            Client.Plugin.Base.Component.FileSystem.FileCopy(HtmlFolderInfos, False)
             ' Extracts from the source folder, not from the copy made just before.
-            Component.FileSystem.ExtractFile(IO.Path.Combine(HtmlFolderInfos.SourceFolder, Resources.GetStringValue("File_SourceName_1")), HtmlFolderInfos.DestinationFolder, True)
+            Client.Plugin.Base.Component.FileSystem.ExtractFile(IO.Path.Combine(HtmlFolderInfos.SourceFolder, Resources.GetStringValue("File_SourceName_1")), HtmlFolderInfos.DestinationFolder, True)
             'Charge l'url dans le browser commun
             My.Component.ApplicationManager.HtmlContainer.SetContentPath(Common.CombineUrl(Me.Paths.BaseAnimatedAusUri, {Me.Resources.GetStringValue("Var_MES_Reference"), Me.Resources.GetBaseStringValue("HtmlContainer_FileName_MES")}))
         Catch ex As WindowsApplicationException
@@ -210,7 +210,7 @@ Friend Class AU2x899008
         End Try
         Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
         ' Returns Ready directly, so the base Test is never called.
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
 #End Region
@@ -229,7 +229,7 @@ Friend Class AU2x899008
                 My.Component.TestComplete.CloseExplorerWindow(Resources)
                 ' Empties the whole per-resource folder, which includes the reference
                 ' subfolder that Init filled.
-                Component.FileSystem.EmptyTheFolder(Me.Paths(Resources))
+                Client.Plugin.Base.Component.FileSystem.EmptyTheFolder(Me.Paths(Resources))
             Catch
                 MessageBoxContent.Message = Resources.GetStringValue("General_Message_AP")
                 MessageBoxContent.Title = Resources.GetStringValue("MessageBox_Title_Warning")
@@ -238,7 +238,7 @@ Friend Class AU2x899008
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete", "ShowDialogAndWaitForManualAction")
                 ' On this path CloseHtmlContainer is skipped, so the exercise page stays open
                 ' while the warning is shown.
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ManualActionRequired, MessageBoxContent)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction, MessageBoxContent)
             End Try
 
             ' Reached only after both cleanup calls succeed.

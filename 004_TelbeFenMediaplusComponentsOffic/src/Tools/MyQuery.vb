@@ -104,7 +104,7 @@ Public Class MyQuery
     Public Function getTables(ByVal query As QueryDef) As List(Of String)
 
         Dim ListSQLTables As List(Of String) = New List(Of String)
-        Dim SQLFromClause As String = Me.getSQLClauseString(MyQuery.formatSQLString(query.SQL), eSQLClauseName.From)
+        Dim SQLFromClause As String = Me.getSQLClauseString(Me.formatSQLString(query.SQL), eSQLClauseName.From)
         TraceHelp.DebutTrace(Me.GetType.ToString, "getTables")
         ' A query with no FROM clause gives an empty list.
         If SQLFromClause = String.Empty Then
@@ -136,7 +136,7 @@ Public Class MyQuery
         Dim ListeSorts As New List(Of String())
         ' Sort format:
         'ListeSortsName shd (0) contains the name of each item and (1) the sort kind(asc/desc)
-        Dim Sort As String = getSQLClauseString(MyQuery.formatSQLString(Query.SQL), eSQLClauseName.Order_By).ToLower.Replace("order by ", "").Trim
+        Dim Sort As String = getSQLClauseString(Me.formatSQLString(Query.SQL), eSQLClauseName.Order_By).ToLower.Replace("order by ", "").Trim
         Dim ListeSortsName As New List(Of String)
         ListeSortsName.AddRange(Sort.Split(","c))
         For Each NomChamp As String In ListeSortsName
@@ -153,7 +153,7 @@ Public Class MyQuery
     Public Function getGroups(ByVal query As QueryDef) As List(Of String)
         Dim NomsGroupes As New List(Of String)
         ' Without GROUP BY the clause is empty and the list holds a single "".
-        Dim GroupepartSQL As String = getSQLClauseString(MyQuery.formatSQLString(query.SQL), eSQLClauseName.Group_By).ToLower.Replace("group by ", "").Trim
+        Dim GroupepartSQL As String = getSQLClauseString(Me.formatSQLString(query.SQL), eSQLClauseName.Group_By).ToLower.Replace("group by ", "").Trim
         Dim ListeGroups As New List(Of String)
         ListeGroups.AddRange(GroupepartSQL.Split(","c))
         Dim ListeGroupsClean As New List(Of String)
@@ -173,7 +173,7 @@ Public Class MyQuery
             Return String.Empty
         End If
         ' Parentheses are always removed here. Brackets stay only when WithBracket is True.
-        Dim HavingpartSQL As String = getSQLClauseString(MyQuery.formatSQLString(query.SQL, False, WithBracket), eSQLClauseName.Having)
+        Dim HavingpartSQL As String = getSQLClauseString(Me.formatSQLString(query.SQL, False, WithBracket), eSQLClauseName.Having)
         TraceHelp.FinTrace(Me.GetType.ToString, "getHavings")
         Return HavingpartSQL.ToLower.Replace("having ", "").Trim()
     End Function

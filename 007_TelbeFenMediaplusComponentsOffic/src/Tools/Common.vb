@@ -12,9 +12,9 @@ Namespace Tools
         ''' </summary>
         ''' <param name="presentation">Présentation concernée</param>
         ''' <returns>Fenêtre de diaporama, sinon Nothing</returns>
-        Public Function getSlideShowWindowPresentation(ByVal presentation As PowerPoint.Presentation) As PowerPoint.SlideShowWindow
+        Public Function getSlideShowWindowPresentation(ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation) As Microsoft.Office.Interop.PowerPoint.SlideShowWindow
             Try
-                For Each oWindow As PowerPoint.SlideShowWindow In My.Component.ApplicationManager.Application.SlideShowWindows
+                For Each oWindow As Microsoft.Office.Interop.PowerPoint.SlideShowWindow In My.Component.ApplicationManager.Application.SlideShowWindows
                     ' Returns the application's slide show window that equals the presentation's
                     ' own. Any exception also gives Nothing, so to the caller a missing slide show
                     ' and a failure look the same.
@@ -35,7 +35,7 @@ Namespace Tools
         ''' <param name="textToFind">Text a trouver</param>
         ''' <param name="twoWords">Boolean indiquant si l'écriture est remplacée sur un ou deux mots</param>
         ''' <returns>integer : nombre de mots trouvés</returns>
-        Public Function FindText(ByVal textRange As PowerPoint.TextRange, ByVal textToFind As String, Optional ByVal twoWords As Boolean = False) As Integer
+        Public Function FindText(ByVal textRange As Microsoft.Office.Interop.PowerPoint.TextRange, ByVal textToFind As String, Optional ByVal twoWords As Boolean = False) As Integer
             Dim countMatch As Integer = 0
             Tracehelp.DebutTrace(Me.GetType.ToString, "FindText")
             Try
@@ -189,7 +189,7 @@ Namespace Tools
         ''' <param name="textFind">Texte devant être recherché</param>
         ''' <param name="startIndex">Index du mot dans le bloc de texte à partir duquel la recherche doit débuter</param>
         ''' <returns>Position du mot recherché, sinon 0</returns>
-        Public Function GetTextPosition(ByVal textRange As PowerPoint.TextRange, ByVal textFind As String, ByVal startIndex As Integer) As Integer
+        Public Function GetTextPosition(ByVal textRange As Microsoft.Office.Interop.PowerPoint.TextRange, ByVal textFind As String, ByVal startIndex As Integer) As Integer
             Dim index As Integer = 0
             Dim position As Integer = 0
             Tracehelp.DebutTrace(Me.GetType.ToString, "GetTextPosition")
@@ -321,8 +321,8 @@ Namespace Tools
         ''' <summary>
         ''' Récupération depuis le Modèle d'un object CustomLayout spécifique
         ''' </summary>
-        Public Function GetMasterCustomLayout(ByVal dispositionName As String, ByVal presentation As PowerPoint.Presentation, Optional ByVal numMaster As Integer = 1) As PowerPoint.CustomLayout
-            Dim oMasterLayout As PowerPoint.CustomLayout = Nothing
+        Public Function GetMasterCustomLayout(ByVal dispositionName As String, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation, Optional ByVal numMaster As Integer = 1) As Microsoft.Office.Interop.PowerPoint.CustomLayout
+            Dim oMasterLayout As Microsoft.Office.Interop.PowerPoint.CustomLayout = Nothing
             Dim indexLayout As Integer
             Tracehelp.DebutTrace(Me.GetType.ToString, "GetMasterCustomLayout")
             Try
@@ -353,9 +353,9 @@ Namespace Tools
             End Try
         End Function
 
-        Public Function GetGraphCount(ByVal presentation As PowerPoint.Presentation, Optional ByVal slideNumber As Integer = -1) As List(Of GraphResult)
-            Dim oSlide As PowerPoint.Slide = Nothing
-            Dim oShape As PowerPoint.Shape = Nothing
+        Public Function GetGraphCount(ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation, Optional ByVal slideNumber As Integer = -1) As List(Of GraphResult)
+            Dim oSlide As Microsoft.Office.Interop.PowerPoint.Slide = Nothing
+            Dim oShape As Microsoft.Office.Interop.PowerPoint.Shape = Nothing
             Dim oTag As New Tag
             Dim oList As New List(Of GraphResult)
             Dim bIsGraph As Boolean = False
@@ -449,9 +449,9 @@ Namespace Tools
             End Try
         End Function
 
-        Public Function GetTableCount(ByVal presentation As PowerPoint.Presentation, Optional ByVal SlideNumber As Integer = -1) As List(Of GraphResult)
-            Dim oSlide As PowerPoint.Slide = Nothing
-            Dim oShape As PowerPoint.Shape = Nothing
+        Public Function GetTableCount(ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation, Optional ByVal SlideNumber As Integer = -1) As List(Of GraphResult)
+            Dim oSlide As Microsoft.Office.Interop.PowerPoint.Slide = Nothing
+            Dim oShape As Microsoft.Office.Interop.PowerPoint.Shape = Nothing
             Dim oTag As New Tag
             Dim oList As New List(Of GraphResult)
             Dim bIsGraph As Boolean = False
@@ -527,9 +527,9 @@ Namespace Tools
             End Try
         End Function
 
-        Public Function GetSmartArtCount(ByVal presentation As PowerPoint.Presentation, Optional ByVal SlideNumber As Integer = -1) As List(Of GraphResult)
-            Dim oSlide As PowerPoint.Slide = Nothing
-            Dim oShape As PowerPoint.Shape = Nothing
+        Public Function GetSmartArtCount(ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation, Optional ByVal SlideNumber As Integer = -1) As List(Of GraphResult)
+            Dim oSlide As Microsoft.Office.Interop.PowerPoint.Slide = Nothing
+            Dim oShape As Microsoft.Office.Interop.PowerPoint.Shape = Nothing
             Dim oTag As New Tag
             Dim oList As New List(Of GraphResult)
             Dim bIsGraph As Boolean = False
@@ -638,7 +638,7 @@ Namespace Tools
         ''' <summary>
         ''' Fonction récupérant le nombre de paragraphes créés. Le séparateur de paragraphe est le retour chariot
         ''' </summary>
-        Public Function CountParagraphs(ByVal presentation As PowerPoint.Presentation, ByVal iSlide As Integer, ByVal iShape As Integer) As Integer
+        Public Function CountParagraphs(ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation, ByVal iSlide As Integer, ByVal iShape As Integer) As Integer
             Dim nCount As Integer = 0
             Tracehelp.DebutTrace(Me.GetType.ToString, "CountParagraphs")
             Try

@@ -335,7 +335,7 @@ Namespace Tools
                 For iBcl As Integer = 1 To presentation.Slides.Count
                     Try
                         'Test du tagage 
-                        If presentation.Slides(iBcl).Tags.Item("Identite").Substring(0, 3) = "JALRALOR" Then
+                        If presentation.Slides(iBcl).Tags.Item("Identite").Substring(0, 8) = "JALRALOR" Then
                             iCount += 1
                         End If
                     Catch exC1 As ArgumentOutOfRangeException
@@ -397,7 +397,7 @@ Namespace Tools
                         ' one slide without the tag does not stop the count of the others.
                         Try
                             'Test du tagage 
-                            If presentation.Slides(iBcl).Tags.Item("Identite").Substring(0, 3) = "JALRALOR" Then
+                            If presentation.Slides(iBcl).Tags.Item("Identite").Substring(0, 8) = "JALRALOR" Then
                                 iSlidesDeleted = iSlidesDeleted - 1
                             End If
                         Catch exC1 As ArgumentOutOfRangeException
@@ -1069,7 +1069,7 @@ Namespace Tools
                     Try
                         ' As with TagDesignLayoutSM, only the first shape of each layout is
                         ' examined.
-                        If master.SlideMaster.CustomLayouts(iCountLayout).Shapes(1).Tags.Item("Identite").Substring(0, 3) = "JALRALOR" Then
+                        If master.SlideMaster.CustomLayouts(iCountLayout).Shapes(1).Tags.Item("Identite").Substring(0, 8) = "JALRALOR" Then
                             iCount += 1
                         End If
                     Catch exA As ArgumentOutOfRangeException

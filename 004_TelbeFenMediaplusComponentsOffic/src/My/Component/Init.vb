@@ -76,7 +76,7 @@ Namespace My.Component
             Try
 
                 TraceHelp.FinTrace("Init", "CommonTasks", "Ok")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             Catch ex As WindowsApplicationException
                 TraceHelp.FinTrace("Init", "CommonTasks")
                 Throw

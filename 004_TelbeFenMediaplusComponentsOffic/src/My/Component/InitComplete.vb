@@ -30,7 +30,7 @@ Namespace My.Component
             Try
 
                 TraceHelp.FinTrace("InitComplete", "CommonTasks", "Ok")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             Catch ex As WindowsApplicationException
                 TraceHelp.FinTrace("InitComplete", "CommonTasks")
                 Throw
@@ -51,7 +51,7 @@ Namespace My.Component
             Try
 
                 TraceHelp.FinTrace("InitComplete", "FinalTasks", "Ok")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             Catch ex As WindowsApplicationException
                 TraceHelp.FinTrace("InitComplete", "FinalTasks")
                 Throw

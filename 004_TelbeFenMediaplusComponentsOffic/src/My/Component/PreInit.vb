@@ -100,7 +100,7 @@ Namespace My.Component
 
                 Trace.TraceInformation("Retour : Ok")
 
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             Catch ex As WindowsApplicationException
                 TraceHelp.FinTrace("PreInit", "initAU")
                 Throw
@@ -158,7 +158,7 @@ Namespace My.Component
             Try
 
                 userparameters.regTrustedBar_Value = commonTools.getRegTrustedBarValue()
-                If (userparameters.regTrustedBar_Value) <> Common.regState.NotVisible Then commonTools.setRegTrustedBarValue(userparameters.regTrustedBar_Value)
+                If (userparameters.regTrustedBar_Value) <> Tools.Common.regState.NotVisible Then commonTools.setRegTrustedBarValue(userparameters.regTrustedBar_Value)
 
 
             Catch ex As WindowsApplicationException
@@ -214,7 +214,7 @@ Namespace My.Component
             Try
 
                 ' On verifie si l'appli est installée sur le poste
-                If System.Type.GetTypeFromProgID("Access.Application.16") Is Nothing Then
+                If ComRegistry.ClassRegistry.GetTypeFromProgID("Access.Application.16") Is Nothing Then
                     messageBoxContent.Message = [Resources].AuResources.GetStringValue("General_Message_E")
                     messageBoxContent.Title = [Resources].AuResources.GetStringValue("MessageBox_Title_Warning")
                     messageBoxContent.Buttons = MessageBoxButtons.OK
@@ -243,7 +243,7 @@ Namespace My.Component
                 ' before this.
                 RKey.Close()
                 TraceHelp.FinTrace("PreInit", "IsValidApplication", "Ok")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             Catch ex As WindowsApplicationException
                 TraceHelp.FinTrace("PreInit", "IsValidApplication")
@@ -287,7 +287,7 @@ Namespace My.Component
                     End If
                 End If
                 TraceHelp.FinTrace("PreInit", "IsHtmlFileExist", "Ok")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             Catch ex As WindowsApplicationException
                 TraceHelp.FinTrace("PreInit", "IsHtmlFileExist")
                 Throw

@@ -246,7 +246,7 @@ Namespace My.Component
         ''' </summary>
         ''' <param name="ObjectName">Le nom de l'objet Access</param>
         ''' <param name="eObjectType">Le type de l'objet Access</param>
-        Friend Shared Function IsValidMode(ByVal ObjectName As String, ByVal eObjectType As AcObjectType) As ReadyState
+        Friend Shared Function IsValidMode(ByVal ObjectName As String, Optional ByVal eObjectType As AcObjectType = AcObjectType.acTable) As ReadyState
             Dim msg As New MessageBoxContent
             TraceHelp.DebutTrace("PreTest", "IsValidMode")
             ' Unlike the other checks, any exception other than WindowsApplicationException does
@@ -288,14 +288,14 @@ Namespace My.Component
         ''' <param name="ObjectName">Le nom de l'objet Access</param>
         ''' <param name="eObjectType">Le type de l'objet Access</param>
         ''' <description>Bloquant</description>
-        Friend Shared Function isObjectExist(ByVal ObjectName As String, ByVal eObjectType As AcObjectType) As ReadyState
+        Friend Shared Function isObjectExist(ByVal ObjectName As String, Optional ByVal eObjectType As AcObjectType = AcObjectType.acTable) As ReadyState
             Dim msg As New MessageBoxContent
             Dim oCommon As New Tools.Common
             TraceHelp.DebutTrace("PreTest", "isObjectExist")
             Try
                 ' Returns a StartAgain dialog when the object cannot be found in the current
                 ' database. Errors thrown by the lookup itself go through the wrapping catches.
-                If Common.getObjectInCurrentDb(ObjectName, eObjectType) Is Nothing Then
+                If Tools.Common.getObjectInCurrentDb(ObjectName, eObjectType) Is Nothing Then
                     ' Définition du message d'erreur
                     msg.Message = AuResources.GetStringValue("General_Message_D")
                     msg.Title = AuResources.GetStringValue("MessageBox_Title_Warning")
@@ -334,7 +334,7 @@ Namespace My.Component
             Dim oCommon As New Tools.Common
             TraceHelp.DebutTrace("PreTest", "isObjectOpened")
             Try
-                Common.getObjectInCurrentDb(ObjectName, eObjectType)
+                Tools.Common.getObjectInCurrentDb(ObjectName, eObjectType)
                 ' acSysCmdGetObjectState returns 0 when the object is not open, which is the case
                 ' that raises the dialog. An open object in any state passes.
                 If (CInt(ApplicationManager.Application.SysCmd(AcSysCmdAction.acSysCmdGetObjectState, eObjectType, ObjectName)) = 0) Then
@@ -501,7 +501,7 @@ Namespace My.Component
                 ' CurrentView throws. A missing table therefore ends in the wrapped exception, not
                 ' in the dialog. The comparison uses the AccessObject view, so the table must be
                 ' open in the view given by eStateView.
-                If Common.getObjectInCurrentDb(tableName, AcObjectType.acTable).CurrentView <> eStateView Then
+                If Tools.Common.getObjectInCurrentDb(tableName, AcObjectType.acTable).CurrentView <> eStateView Then
                     ' On ajoute au message la source attendue de la table
                     msg.Message = AuResources.GetStringValue("General_Message_G").Replace("#1", tableName)
                     msg.Title = AuResources.GetStringValue("MessageBox_Title_Warning")
@@ -1211,8 +1211,8 @@ Namespace My.Component
             Try
                 ' Equal names, compared without case, return Ok without looking either report up.
                 If reportName1.ToLower <> reportName2.ToLower Then
-                    obj1 = Common.getObjectInCurrentDb(reportName1, AcObjectType.acReport)
-                    obj2 = Common.getObjectInCurrentDb(reportName2, AcObjectType.acReport)
+                    obj1 = Tools.Common.getObjectInCurrentDb(reportName1, AcObjectType.acReport)
+                    obj2 = Tools.Common.getObjectInCurrentDb(reportName2, AcObjectType.acReport)
                     ' A dialog is returned only when the names differ and both reports are found
                     ' in the current database. If either one is missing, the result is Ok. Both
                     ' lookups have already run, so the non-short-circuit And changes nothing here.

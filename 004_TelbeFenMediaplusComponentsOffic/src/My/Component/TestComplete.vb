@@ -55,7 +55,7 @@ Namespace My.Component
 
             Dim klyTools As Microsoft.Win32.RegistryKey = Nothing
 
-            Dim brTrustCenter As New Common()
+            Dim brTrustCenter As New Tools.Common()
 
             TraceHelp.DebutTrace("TestComplete", "RestoreParamUser")
 
@@ -319,7 +319,7 @@ Namespace My.Component
         ''' </summary>
         Friend Shared Function finalTasks(ByVal folderPath As String) As ReadyState
 
-            Dim tool As New Common
+            Dim tool As New Tools.Common
 
             TraceHelp.DebutTrace("TestComplete", "finalTasks")
 

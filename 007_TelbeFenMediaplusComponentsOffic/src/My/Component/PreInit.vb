@@ -116,7 +116,7 @@ Namespace My.Component
                     Tracehelp.FinTrace(NameOf(My.Component.PreInit), NameOf(IsApplicationStarted), "ShowDialogAndStartAgain")
                     ' The caller gets the message to show and is asked to shut the program down
                     ' and start again. Nothing is closed here.
-                    Return New ReadyState(ReadyState.EnuReadyState.ShutdownDialogAndStartAgain, message)
+                    Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndStartAgain, message)
                 Else
                     Tracehelp.FinTrace(NameOf(My.Component.PreInit), NameOf(IsApplicationStarted), "Ok")
                     Return New ReadyState(ReadyState.EnuReadyState.Ok)
@@ -149,7 +149,7 @@ Namespace My.Component
         Friend Shared Sub CommonTasks(ByVal processName As String, ByVal resources As V1.AssignedUnit.ResourceManager, ByVal paths As Global.TelbeFen.Mediaplus.Components.Office.V2016.Powerpoint.Component.Paths,
                                        Optional ByRef App101Manager As AU101 = Nothing)
 
-            Dim common As New Common
+            Dim common As New Tools.Common
             Tracehelp.DebutTrace(NameOf(PreInit), NameOf(CommonTasks))
 
             ' The work folder and the template folder are emptied before the program is started.
@@ -311,7 +311,7 @@ Namespace My.Component
                 DialogBox.getResources = resources
                 ' The process name comes from the language resources. The call fills
                 ' ApplicationManager.getProcess, which the next line reads.
-                ApplicationManager.GetExistingProcess(resources.GetStringValue("ApplicationProcessName"))
+                ApplicationManager.GetExistingProcess(CType(resources, V1.AssignedUnit.ResourceManager).ApplicationProcessName)
                 ' With no running process, no dialog can be open, and the check returns Ok.
                 If ApplicationManager.getProcess IsNot Nothing Then
                     'Veérifier si celle-ci n'est pas ouverte
@@ -323,7 +323,7 @@ Namespace My.Component
                         Tracehelp.FinTrace(NameOf(My.Component.PreInit), NameOf(IsDialogBoxClosed), "ShowDialogAndExit")
                         ' An open dialog gives ShutDown, not ImmediateExit. The caller shows the
                         ' message and closes down.
-                        Return New ReadyState(ReadyState.EnuReadyState.ShutDown, message)
+                        Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndImmediateExit, message)
                     End If
                 End If
 
@@ -357,7 +357,7 @@ Namespace My.Component
             ' failure ends with ImmediateExit.
             Try
                 'On vérifie si le powerpoint est présent sur le système
-                If (Type.GetTypeFromProgID("PowerPoint.Application.16")) Is Nothing Then
+                If (ComRegistry.ClassRegistry.GetTypeFromProgID("PowerPoint.Application.16")) Is Nothing Then
                     ' L'application est absente
                     message = New MessageBoxContent
                     message.Message = resources.GetStringValue("General_Message_H")
@@ -365,7 +365,7 @@ Namespace My.Component
                     message.Buttons = MessageBoxButtons.OK
                     message.Icon = MessageBoxIcon.Exclamation
                     Tracehelp.FinTrace(NameOf(PreInit), NameOf(isApplicationInstalled), "ShowDialogAndImmediateExit")
-                    Return New ReadyState(ReadyState.EnuReadyState.ImmediateExit, message)
+                    Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndImmediateExit, message)
                 Else
                     ' Opened read-only, only to test that it exists. It is closed on the success
                     ' path.
@@ -381,7 +381,7 @@ Namespace My.Component
                         message.Buttons = MessageBoxButtons.OK
                         message.Icon = MessageBoxIcon.Exclamation
                         Tracehelp.FinTrace(NameOf(PreInit), NameOf(isApplicationInstalled), "ShowDialogAndImmediateExit")
-                        Return New ReadyState(ReadyState.EnuReadyState.ImmediateExit, message)
+                        Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndImmediateExit, message)
                     Else
                         regKey.Close()
                         Tracehelp.FinTrace(NameOf(PreInit), NameOf(isApplicationInstalled), "Ok")
@@ -423,7 +423,7 @@ Namespace My.Component
                         message.Buttons = MessageBoxButtons.OK
                         message.Icon = MessageBoxIcon.Exclamation
                         Tracehelp.FinTrace(NameOf(PreInit), NameOf(IsHtmlFileExist), "ShowDialogAndImmediateExit")
-                        Return New ReadyState(ReadyState.EnuReadyState.ImmediateExit, message)
+                        Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndImmediateExit, message)
                     End If
                 End If
 

@@ -81,11 +81,11 @@ Namespace My.Component
                         oMessageBox.Icon = MessageBoxIcon.Exclamation
 
                         Tracehelp.FinTrace("PreTest", "CommonTasks", "ShowDialogAndWaitForManualAction")
-                        Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction, oMessageBox)
+                        Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction, oMessageBox)
 
                     Case ApplicationManager.EnuApplicationSate.Ok
                         Tracehelp.FinTrace("PreTest", "CommonTasks", "Ok")
-                        Return New ReadyState(ReadyState.EnuReadyState.Ok)
+                        Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
                     ' Covers every state other than IsBusy and Ok, including any value added to
                     ' the enum later.
@@ -97,7 +97,7 @@ Namespace My.Component
                         oMessageBox.Icon = MessageBoxIcon.Exclamation
 
                         Tracehelp.FinTrace("PreTest", "CommonTasks", "ShowDialogAndStartAgain")
-                        Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndStartAgain, oMessageBox)
+                        Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, oMessageBox)
 
                 End Select
 
@@ -136,7 +136,7 @@ Namespace My.Component
 
             Try
                 Tracehelp.FinTrace("PreTest", "FinalTasks", "Ok")
-                Return New ReadyState(ReadyState.EnuReadyState.Ok)
+                Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             Catch wEx As WindowsApplicationException
                 Tracehelp.FinTrace("PreTest", "FinalTasks")
@@ -168,7 +168,7 @@ Namespace My.Component
         ''' <remarks>Cette fonction retourne la bonne présentation s'il y en a un seul. Si la position de la présentation change mais que le nom reste le même.
         ''' Dans le cas où il y aurait plusieurs présentations identique, il faut dire de supprimer toutes sauf la bonne.</remarks>
         ''' -----------------------------------------------------------------------------
-        Friend Shared Function GetPresentation(ByVal resources As V1.AssignedUnit.ResourceManager, ByVal paths As Paths, ByRef presentation As PowerPoint.Presentation, ByVal presentationName As String) As ReadyState
+        Friend Shared Function GetPresentation(ByVal resources As V1.AssignedUnit.ResourceManager, ByVal paths As Paths, ByRef presentation As Microsoft.Office.Interop.PowerPoint.Presentation, ByVal presentationName As String) As ReadyState
             ' Sets presentation to the first open presentation whose path matches the working file
             ' for presentationName, or to Nothing. The value passed in is never kept, because
             ' every branch overwrites it.
@@ -188,7 +188,7 @@ Namespace My.Component
                             ' The open file's FullName goes through formatLocalSkyDrivePath before
                             ' encoding, while the expected path from WorkingFile goes only through
                             ' encodePath. Both sides are lower-cased, so the match ignores case.
-                            If paths.encodePath(paths.formatLocalSkyDrivePath((CType(presentation, PowerPoint.Presentation).FullName), resources, "")).ToLower = paths.encodePath(paths.WorkingFile(resources, presentationName)).ToLower Then
+                            If paths.encodePath(paths.formatLocalSkyDrivePath((CType(presentation, Microsoft.Office.Interop.PowerPoint.Presentation).FullName), resources, "")).ToLower = paths.encodePath(paths.WorkingFile(resources, presentationName)).ToLower Then
                                 Exit For
                             Else
                                 presentation = Nothing
@@ -206,10 +206,10 @@ Namespace My.Component
                     mb.Icon = MessageBoxIcon.Exclamation
 
                     Tracehelp.FinTrace("PreTest", "GetPresentation", "ShowDialogAndStartAgain")
-                    Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndStartAgain, mb)
+                    Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, mb)
                 Else
                     Tracehelp.FinTrace("PreTest", "GetPresentation", "Ok")
-                    Return New ReadyState(ReadyState.EnuReadyState.Ok)
+                    Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
 
             Catch wEx As WindowsApplicationException
@@ -231,7 +231,7 @@ Namespace My.Component
         ''' <returns>ReadyState</returns>
         ''' <remarks></remarks>
         ''' -----------------------------------------------------------------------------
-        Friend Shared Function IsPresentationActive(ByVal resources As ResourceManager, ByVal presentation As PowerPoint.Presentation) As ReadyState
+        Friend Shared Function IsPresentationActive(ByVal resources As ResourceManager, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation) As ReadyState
             Dim mb As New MessageBoxContent
             Tracehelp.DebutTrace("PreTest", "IsPresentationActive")
 
@@ -246,10 +246,10 @@ Namespace My.Component
                     mb.Icon = MessageBoxIcon.Exclamation
 
                     Tracehelp.FinTrace("PreTest", "IsPresentationActive", "ShowDialogAndWaitForManualAction")
-                    Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction, mb)
+                    Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction, mb)
                 Else
                     Tracehelp.FinTrace("PreTest", "IsPresentationActive", "Ok")
-                    Return New ReadyState(ReadyState.EnuReadyState.Ok)
+                    Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
 
             Catch wEx As WindowsApplicationException
@@ -292,10 +292,10 @@ Namespace My.Component
                     mb.Icon = MessageBoxIcon.Exclamation
 
                     Tracehelp.FinTrace("PreTest", "isFacetteTheme", "ShowDialogAndStartAgain")
-                    Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndStartAgain, mb)
+                    Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, mb)
                 Else
                     Tracehelp.FinTrace("PreTest", "isFacetteTheme", "Ok")
-                    Return New ReadyState(ReadyState.EnuReadyState.Ok)
+                    Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
 
             Catch wEx As WindowsApplicationException
@@ -321,7 +321,7 @@ Namespace My.Component
         ''' <returns>ReadyState</returns>
         ''' <remarks></remarks>
         ''' -----------------------------------------------------------------------------
-        Friend Shared Function SlidesOk(ByVal resources As ResourceManager, ByVal presentation As PowerPoint.Presentation, ByVal iStartSlidesCount As Integer) As ReadyState
+        Friend Shared Function SlidesOk(ByVal resources As ResourceManager, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation, ByVal iStartSlidesCount As Integer) As ReadyState
             Dim tagMyID As New Tag
             Dim mb As New MessageBoxContent
             Tracehelp.DebutTrace("PreTest", "SlidesOk")
@@ -340,7 +340,7 @@ Namespace My.Component
                     mb.Icon = MessageBoxIcon.Exclamation
 
                     Tracehelp.FinTrace("PreTest", "SlidesOk", "ShowDialogAndStartAgain")
-                    Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndStartAgain, mb)
+                    Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, mb)
 
                 ElseIf stateSlide.UnorderedSlide = True Then
                     mb.Message = resources.GetStringValue("General_Message_E")
@@ -349,10 +349,10 @@ Namespace My.Component
                     mb.Icon = MessageBoxIcon.Exclamation
 
                     Tracehelp.FinTrace("PreTest", "SlidesOk", "ShowDialogAndStartAgain")
-                    Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndStartAgain, mb)
+                    Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, mb)
                 Else
                     Tracehelp.FinTrace("PreTest", "SlidesOk", "Ok")
-                    Return New ReadyState(ReadyState.EnuReadyState.Ok)
+                    Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
 
             Catch wEx As WindowsApplicationException
@@ -378,7 +378,7 @@ Namespace My.Component
         ''' <returns>ReadyState</returns>
         ''' <remarks></remarks>
         ''' -----------------------------------------------------------------------------
-        Friend Shared Function TagOk(ByVal resources As ResourceManager, ByVal presentation As PowerPoint.Presentation) As ReadyState
+        Friend Shared Function TagOk(ByVal resources As ResourceManager, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation) As ReadyState
             Dim mb As New MessageBoxContent
             Tracehelp.DebutTrace("PreTest", "TagOk")
 
@@ -391,10 +391,10 @@ Namespace My.Component
                     mb.Icon = MessageBoxIcon.Exclamation
 
                     Tracehelp.FinTrace("PreTest", "TagOk", "ShowDialogAndStartAgain")
-                    Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndStartAgain, mb)
+                    Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, mb)
                 Else
                     Tracehelp.FinTrace("PreTest", "TagOk", "Ok")
-                    Return New ReadyState(ReadyState.EnuReadyState.Ok)
+                    Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
 
             Catch wEx As WindowsApplicationException
@@ -422,7 +422,7 @@ Namespace My.Component
         ''' <returns>ReadyState</returns>
         ''' <remarks></remarks>
         ''' -----------------------------------------------------------------------------
-        Friend Shared Function NumberDesignsOk(ByVal resources As ResourceManager, ByVal presentation As PowerPoint.Presentation, ByVal nNumDesign As Integer) As ReadyState
+        Friend Shared Function NumberDesignsOk(ByVal resources As ResourceManager, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation, ByVal nNumDesign As Integer) As ReadyState
             Dim mb As New MessageBoxContent
             Tracehelp.DebutTrace("PreTest", "NumberDesignsOk")
 
@@ -436,10 +436,10 @@ Namespace My.Component
                     mb.Icon = MessageBoxIcon.Exclamation
 
                     Tracehelp.FinTrace("PreTest", "NumberDesignsOk", "ShowDialogAndStartAgain")
-                    Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndStartAgain, mb)
+                    Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, mb)
                 Else
                     Tracehelp.FinTrace("PreTest", "NumberDesignsOk", "Ok")
-                    Return New ReadyState(ReadyState.EnuReadyState.Ok)
+                    Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
             Catch wEx As WindowsApplicationException
                 Tracehelp.FinTrace("PreTest", "NumberDesignsOk")
@@ -464,7 +464,7 @@ Namespace My.Component
         ''' <returns>ReadyState</returns>
         ''' <remarks></remarks>
         ''' -----------------------------------------------------------------------------
-        Friend Shared Function hasDesignName(ByVal resources As ResourceManager, ByVal presentation As PowerPoint.Presentation, ByVal nameDesign As String, Optional ByRef numDesign As Integer = 0) As ReadyState
+        Friend Shared Function hasDesignName(ByVal resources As ResourceManager, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation, ByVal nameDesign As String, Optional ByRef numDesign As Integer = 0) As ReadyState
             Dim mb As New MessageBoxContent
             Dim bHasDesign As Boolean = False
             Tracehelp.DebutTrace("PreTest", "hasDesignName")
@@ -489,10 +489,10 @@ Namespace My.Component
                     mb.Icon = MessageBoxIcon.Exclamation
 
                     Tracehelp.FinTrace("PreTest", "hasDesignName", "ShowDialogAndStartAgain")
-                    Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndStartAgain, mb)
+                    Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, mb)
                 Else
                     Tracehelp.FinTrace("PreTest", "hasDesignName", "Ok")
-                    Return New ReadyState(ReadyState.EnuReadyState.Ok)
+                    Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
             Catch wEx As WindowsApplicationException
                 Tracehelp.FinTrace("PreTest", "hasDesignName")
@@ -519,7 +519,7 @@ Namespace My.Component
         ''' <returns>ReadyState</returns>
         ''' <remarks></remarks>
         ''' -----------------------------------------------------------------------------
-        Friend Shared Function TagShapesDesignsOk(ByVal resources As ResourceManager, ByVal presentation As PowerPoint.Presentation, ByVal iShapeCount As Integer) As ReadyState
+        Friend Shared Function TagShapesDesignsOk(ByVal resources As ResourceManager, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation, ByVal iShapeCount As Integer) As ReadyState
             Dim mb As New MessageBoxContent
             Dim tagMyID As New Tag
             Dim iShapeLayoutCount As Integer = 0
@@ -536,10 +536,10 @@ Namespace My.Component
                     mb.Icon = MessageBoxIcon.Exclamation
 
                     Tracehelp.FinTrace("PreTest", "TagShapesDesignsOk", "ShowDialogAndStartAgain")
-                    Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndStartAgain, mb)
+                    Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, mb)
                 Else
                     Tracehelp.FinTrace("PreTest", "TagShapesDesignsOk", "Ok")
-                    Return New ReadyState(ReadyState.EnuReadyState.Ok)
+                    Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
 
             Catch wEx As WindowsApplicationException
@@ -569,7 +569,7 @@ Namespace My.Component
         ''' <returns>ReadyState</returns>
         ''' <remarks></remarks>
         ''' -----------------------------------------------------------------------------
-        Friend Shared Function TagDesignsLayoutSMOk(ByVal resources As ResourceManager, ByVal presentation As PowerPoint.Presentation, Optional ByVal iNumMaster As Integer = 0, Optional ByVal NumberLayout As Integer = 0) As ReadyState
+        Friend Shared Function TagDesignsLayoutSMOk(ByVal resources As ResourceManager, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation, Optional ByVal iNumMaster As Integer = 0, Optional ByVal NumberLayout As Integer = 0) As ReadyState
             Dim mb As New MessageBoxContent
             Dim tagMyID As New Tag
             Tracehelp.DebutTrace("PreTest", "TagDesignsLayoutSMOk")
@@ -585,10 +585,10 @@ Namespace My.Component
                     mb.Icon = MessageBoxIcon.Exclamation
 
                     Tracehelp.FinTrace("PreTest", "TagDesignsLayoutSMOk", "ShowDialogAndStartAgain")
-                    Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndStartAgain, mb)
+                    Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, mb)
                 Else
                     Tracehelp.FinTrace("PreTest", "TagDesignsLayoutSMOk", "Ok")
-                    Return New ReadyState(ReadyState.EnuReadyState.Ok)
+                    Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
 
             Catch wEx As WindowsApplicationException
@@ -619,7 +619,7 @@ Namespace My.Component
         ''' <returns>ReadyState</returns>
         ''' <remarks></remarks>
         ''' -----------------------------------------------------------------------------
-        Friend Shared Function SlideLayoutOk(ByVal resources As ResourceManager, ByVal presentation As PowerPoint.Presentation, ByVal iSlide As Integer, ByVal oLayout As PowerPoint.PpSlideLayout) As ReadyState
+        Friend Shared Function SlideLayoutOk(ByVal resources As ResourceManager, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation, ByVal iSlide As Integer, ByVal oLayout As Microsoft.Office.Interop.PowerPoint.PpSlideLayout) As ReadyState
             Dim mb As New MessageBoxContent
             Tracehelp.DebutTrace("PreTest", "SlideLayoutOk")
 
@@ -633,10 +633,10 @@ Namespace My.Component
                     mb.Icon = MessageBoxIcon.Exclamation
 
                     Tracehelp.FinTrace("PreTest", "SlideLayoutOk", "ShowDialogAndStartAgain")
-                    Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndStartAgain, mb)
+                    Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, mb)
                 Else
                     Tracehelp.FinTrace("PreTest", "SlideLayoutOk", "Ok")
-                    Return New ReadyState(ReadyState.EnuReadyState.Ok)
+                    Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
 
             Catch wEx As WindowsApplicationException
@@ -668,7 +668,7 @@ Namespace My.Component
         ''' <returns>ReadyState</returns>
         ''' <remarks></remarks>
         ''' -----------------------------------------------------------------------------
-        Friend Shared Function TagShapeOk(ByVal resources As ResourceManager, ByVal presentation As PowerPoint.Presentation, _
+        Friend Shared Function TagShapeOk(ByVal resources As ResourceManager, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation, _
                                           ByVal numSlide As Integer, ByVal textTag As String, ByRef returnShape As Tag.ShapeState, _
                                           Optional ByVal isTextEmpty As Boolean = False) As ReadyState
 
@@ -677,7 +677,7 @@ Namespace My.Component
             ' pass or fail.
             Dim mb As New MessageBoxContent
             Dim tagMyID As New Tag
-            Dim textFrame As PowerPoint.TextFrame = Nothing
+            Dim textFrame As Microsoft.Office.Interop.PowerPoint.TextFrame = Nothing
             Tracehelp.DebutTrace("PreTest", "TagShapeOk")
 
             'Rechercher la forme
@@ -693,7 +693,7 @@ Namespace My.Component
                 Tracehelp.FinTrace("PreTest", "TagShapeOk", "ShowDialogAndStartAgain")
                 If returnShape.LessShape = True Then
                     Tracehelp.FinTrace("PreTest", "TagShapeOk", "ShowDialogAndStartAgain")
-                    Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndStartAgain, mb)
+                    Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, mb)
                 ElseIf returnShape.LessShape = False Then
                     ' ShapeIndex addresses the top-level Shapes collection of slide numSlide. The
                     ' text frame is read whether or not isTextEmpty is set.
@@ -703,13 +703,13 @@ Namespace My.Component
                         ' Without it, any shape that was found passes.
                         If CType(textFrame.TextRange.Text.ToString.Trim, String) = String.Empty Then
                             Tracehelp.FinTrace("PreTest", "TagShapeOk", "ShowDialogAndStartAgain")
-                            Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndStartAgain, mb)
+                            Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, mb)
                         End If
                     End If
                 End If
 
                 Tracehelp.FinTrace("PreTest", "TagShapeOk", "Ok")
-                Return New ReadyState(ReadyState.EnuReadyState.Ok)
+                Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             Catch wEx As WindowsApplicationException
                 Tracehelp.FinTrace("PreTest", "TagShapeOk")
                 Throw
@@ -738,7 +738,7 @@ Namespace My.Component
         ''' <returns>ReadyState</returns>
         ''' <remarks></remarks>
         ''' -----------------------------------------------------------------------------
-        Friend Shared Function IsNumberparagraphOK(ByVal resources As ResourceManager, ByVal presentation As PowerPoint.Presentation, _
+        Friend Shared Function IsNumberparagraphOK(ByVal resources As ResourceManager, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation, _
                                                    ByVal iSlide As Integer, ByVal iShape As Integer, _
                                                    ByVal iInitPar As Integer) As ReadyState
 
@@ -759,11 +759,11 @@ Namespace My.Component
                     mb.Icon = MessageBoxIcon.Exclamation
 
                     Tracehelp.FinTrace("PreTest", "IsNumberparagraphOK", "ShowDialogAndStartAgain")
-                    Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndStartAgain, mb)
+                    Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, mb)
                 Else 'ok
 
                     Tracehelp.FinTrace("PreTest", "IsNumberparagraphOK", "Ok")
-                    Return New ReadyState(ReadyState.EnuReadyState.Ok)
+                    Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
             Catch wEx As WindowsApplicationException
                 Tracehelp.FinTrace("PreTest", "IsNumberparagraphOK")
@@ -791,7 +791,7 @@ Namespace My.Component
         ''' <returns></returns>
         ''' <remarks></remarks>
         ''' ----------------------------------------------------------------------------
-        Friend Shared Function IsParagraphEmpty(ByVal resources As ResourceManager, ByVal presentation As PowerPoint.Presentation, _
+        Friend Shared Function IsParagraphEmpty(ByVal resources As ResourceManager, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation, _
                                                     ByVal iSlide As Integer, ByVal iShape As Integer, _
                                                     ByVal iInitPar As Integer) As ReadyState
             ' Fails when any of paragraphs 1 to iInitPar of shape iShape on slide iSlide is blank
@@ -821,10 +821,10 @@ Namespace My.Component
                     mb.Icon = MessageBoxIcon.Exclamation
 
                     Tracehelp.FinTrace("PreTest", "IsParagraphEmpty", "ShowDialogAndStartAgain")
-                    Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndStartAgain, mb)
+                    Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, mb)
                 Else
                     Tracehelp.FinTrace("PreTest", "IsParagraphEmpty", "Ok")
-                    Return New ReadyState(ReadyState.EnuReadyState.Ok)
+                    Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
 
             Catch wEx As WindowsApplicationException
@@ -852,7 +852,7 @@ Namespace My.Component
         ''' <returns>ReadyState</returns>
         ''' <remarks></remarks>
         ''' -----------------------------------------------------------------------------
-        Friend Shared Function AllParagraphsCorrect(ByVal resources As ResourceManager, ByVal presentation As PowerPoint.Presentation) As ReadyState
+        Friend Shared Function AllParagraphsCorrect(ByVal resources As ResourceManager, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation) As ReadyState
             ' Every slide needs shape 1 with exactly one paragraph and shape 2 with the count set
             ' for that slide position. Slide 4 and every later slide expect 8. A presentation with
             ' no slides passes.
@@ -919,11 +919,11 @@ Namespace My.Component
                     mb.Icon = MessageBoxIcon.Exclamation
 
                     Tracehelp.FinTrace("PreTest", "AllParagraphsCorrect", "ShowDialogAndStartAgain")
-                    Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndStartAgain, mb)
+                    Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, mb)
                 Else
 
                     Tracehelp.FinTrace("PreTest", "AllParagraphsCorrect", "Ok")
-                    Return New ReadyState(ReadyState.EnuReadyState.Ok)
+                    Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
 
             Catch wEx As WindowsApplicationException
@@ -955,7 +955,7 @@ Namespace My.Component
         ''' <returns>ReadyState</returns>
         ''' <remarks></remarks>
         ''' -----------------------------------------------------------------------------
-        Friend Shared Function IsFormGrouped(ByVal resources As ResourceManager, ByVal presentation As PowerPoint.Presentation, _
+        Friend Shared Function IsFormGrouped(ByVal resources As ResourceManager, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation, _
                                              ByVal numSlide As Integer, ByVal returnShape As Tag.ShapeState) As ReadyState
 
             ' Only returnShape.ShapeLevel decides the result: above zero fails, zero or below
@@ -972,10 +972,10 @@ Namespace My.Component
                     mb.Icon = MessageBoxIcon.Exclamation
 
                     Tracehelp.FinTrace("PreTest", "IsFormGrouped", "ShowDialogAndStartAgain")
-                    Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndStartAgain, mb)
+                    Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, mb)
                 Else
                     Tracehelp.FinTrace("PreTest", "IsFormGrouped", "Ok")
-                    Return New ReadyState(ReadyState.EnuReadyState.Ok)
+                    Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
             Catch wEx As WindowsApplicationException
                 Tracehelp.FinTrace("PreTest", "IsFormGrouped")
@@ -1001,7 +1001,7 @@ Namespace My.Component
         ''' <returns>ReadyState</returns>
         ''' <remarks></remarks>
         ''' -----------------------------------------------------------------------------
-        Friend Shared Function IsFormDeleted(ByVal resources As ResourceManager, ByVal presentation As PowerPoint.Presentation, _
+        Friend Shared Function IsFormDeleted(ByVal resources As ResourceManager, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation, _
                                              ByVal iSlide As Integer, ByVal oReturn As Tag.ShapeState, Optional ByVal oTypeForm As Microsoft.Office.Core.MsoAutoShapeType = 0) As ReadyState
             ' Passes unless the shape is missing, or oTypeForm is given and the shape's
             ' AutoShapeType differs from it.
@@ -1017,20 +1017,20 @@ Namespace My.Component
                 'Rechercher si la forme existe
                 If oReturn.LessShape = True Then
                     Tracehelp.FinTrace("PreTest", "IsFormDeleted", "ShowDialogAndStartAgain")
-                    Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndStartAgain, mb)
+                    Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, mb)
                 ElseIf oTypeForm <> 0 Then
                     ' A zero oTypeForm, the default, skips the type check. Group shapes are never
                     ' compared by AutoShapeType, so a group passes whatever oTypeForm is.
                     If presentation.Slides(iSlide).Shapes(oReturn.ShapeIndex).Type <> MsoShapeType.msoGroup Then
                         If presentation.Slides(iSlide).Shapes(oReturn.ShapeIndex).AutoShapeType <> oTypeForm Then
                             Tracehelp.FinTrace("PreTest", "IsFormDeleted", "ShowDialogAndStartAgain")
-                            Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndStartAgain, mb)
+                            Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, mb)
                         End If
                     End If
 
                 End If
                 Tracehelp.FinTrace("PreTest", "IsFormDeleted", "Ok")
-                Return New ReadyState(ReadyState.EnuReadyState.Ok)
+                Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             Catch wEx As WindowsApplicationException
                 Tracehelp.FinTrace("PreTest", "IsFormDeleted")
@@ -1055,7 +1055,7 @@ Namespace My.Component
         ''' <returns>ReadyState</returns>
         ''' <remarks></remarks>
         ''' -----------------------------------------------------------------------------
-        Friend Shared Function IsFormCopied(ByVal resources As ResourceManager, ByVal presentation As PowerPoint.Presentation, _
+        Friend Shared Function IsFormCopied(ByVal resources As ResourceManager, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation, _
                                             ByVal iSlide As Integer, ByVal name As String) As ReadyState
             ' Fails only when CountTagShape finds more than one shape for name on slide iSlide.
             ' Zero or one shape passes.
@@ -1072,11 +1072,11 @@ Namespace My.Component
                     mb.Icon = MessageBoxIcon.Exclamation
 
                     Tracehelp.FinTrace("PreTest", "IsFormCopied", "ShowDialogAndStartAgain")
-                    Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndStartAgain, mb)
+                    Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, mb)
                 Else
 
                     Tracehelp.FinTrace("PreTest", "IsFormCopied", "Ok")
-                    Return New ReadyState(ReadyState.EnuReadyState.Ok)
+                    Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
 
             Catch wEx As WindowsApplicationException
@@ -1105,7 +1105,7 @@ Namespace My.Component
         ''' <returns>ReadyState</returns>
         ''' <remarks></remarks>
         ''' -----------------------------------------------------------------------------
-        Friend Shared Function ObjectDeletedOrAdded(ByVal resources As ResourceManager, ByVal presentation As PowerPoint.Presentation, _
+        Friend Shared Function ObjectDeletedOrAdded(ByVal resources As ResourceManager, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation, _
                                                 ByVal iNumSlide As Integer, ByVal sFrameName As String, ByVal bGroup As Boolean, _
                                                 ByVal initialNumberObject As Integer, ByVal sObjectName As String) As ReadyState
             Dim mb As New MessageBoxContent
@@ -1141,10 +1141,10 @@ Namespace My.Component
                     mb.Icon = MessageBoxIcon.Exclamation
 
                     Tracehelp.FinTrace("PreTest", "ObjectDeletedOrAdded", "ShowDialogAndStartAgain")
-                    Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndStartAgain, mb)
+                    Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, mb)
                 Else
                     Tracehelp.FinTrace("PreTest", "ObjectDeletedOrAdded", "Ok")
-                    Return New ReadyState(ReadyState.EnuReadyState.Ok)
+                    Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
             Catch wEx As WindowsApplicationException
                 Tracehelp.FinTrace("PreTest", "ObjectDeletedOrAdded")
@@ -1175,7 +1175,7 @@ Namespace My.Component
         ''' <returns>ReadyState</returns>
         ''' <remarks></remarks>
         ''' -----------------------------------------------------------------------------
-        Friend Shared Function MoreWordsOK(ByVal resources As ResourceManager, ByVal presentation As PowerPoint.Presentation, _
+        Friend Shared Function MoreWordsOK(ByVal resources As ResourceManager, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation, _
                                            ByVal iSlide As Integer, ByVal iShape As Integer, _
                                            ByVal sText As String, ByVal iCountWord As Integer) As ReadyState
             Dim mb As New MessageBoxContent
@@ -1198,7 +1198,7 @@ Namespace My.Component
                     mb.Icon = MessageBoxIcon.Exclamation
 
                     Tracehelp.FinTrace("PreTest", "MoreWordsOK", "ShowDialogAndStartAgain")
-                    Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndStartAgain, mb)
+                    Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, mb)
 
                 ElseIf oCommon.FindMoreWords(oTextrange, sText, iCountWord) = 0 Then
                     'retourne erreur si 0 mots trouvés
@@ -1208,10 +1208,10 @@ Namespace My.Component
                     mb.Icon = MessageBoxIcon.Exclamation
 
                     Tracehelp.FinTrace("PreTest", "MoreWordsOK", "ShowDialogAndStartAgain")
-                    Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndStartAgain, mb)
+                    Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, mb)
                 Else
                     Tracehelp.FinTrace("PreTest", "MoreWordsOK", "Ok")
-                    Return New ReadyState(ReadyState.EnuReadyState.Ok)
+                    Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
 
             Catch wEx As WindowsApplicationException
@@ -1242,7 +1242,7 @@ Namespace My.Component
         ''' <returns>ReadyState</returns>
         ''' <remarks></remarks>
         ''' -----------------------------------------------------------------------------
-        Friend Shared Function IsWordOK(ByVal resources As ResourceManager, ByVal presentation As PowerPoint.Presentation, _
+        Friend Shared Function IsWordOK(ByVal resources As ResourceManager, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation, _
                                         ByVal numSlide As Integer, ByVal numShape As Integer, ByVal numParagraph As Integer, _
                                         ByVal text As String, ByRef iPos As Integer) As ReadyState
 
@@ -1262,7 +1262,7 @@ Namespace My.Component
                     mb.Icon = MessageBoxIcon.Exclamation
 
                     Tracehelp.FinTrace("PreTest", "IsWordOK", "ShowDialogAndStartAgain")
-                    Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndStartAgain, mb)
+                    Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, mb)
                 Else
                     ' iPos is assigned only on this path. When the first test fails, the caller's
                     ' value is left unchanged.
@@ -1276,10 +1276,10 @@ Namespace My.Component
                         mb.Icon = MessageBoxIcon.Exclamation
 
                         Tracehelp.FinTrace("PreTest", "IsWordOK", "ShowDialogAndStartAgain")
-                        Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndStartAgain, mb)
+                        Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, mb)
                     Else
                         Tracehelp.FinTrace("PreTest", "IsWordOK", "Ok")
-                        Return New ReadyState(ReadyState.EnuReadyState.Ok)
+                        Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                     End If
                 End If
 
@@ -1311,7 +1311,7 @@ Namespace My.Component
         ''' <returns></returns>
         ''' <remarks></remarks>
         ''' -----------------------------------------------------------------------------
-        Friend Shared Function AnimationVisibleOk(ByVal resources As ResourceManager, ByVal presentation As PowerPoint.Presentation) As ReadyState
+        Friend Shared Function AnimationVisibleOk(ByVal resources As ResourceManager, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation) As ReadyState
             Dim oMessageBox = New MessageBoxContent
             Tracehelp.DebutTrace("PreTest", "AnimationVisibleOk")
             Try
@@ -1325,10 +1325,10 @@ Namespace My.Component
                     oMessageBox.Icon = MessageBoxIcon.Exclamation
 
                     Tracehelp.FinTrace("PreTest", "AnimationVisibleOk", "ShowDialogAndWaitForManualAction")
-                    Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction, oMessageBox)
+                    Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction, oMessageBox)
                 Else
                     Tracehelp.FinTrace("PreTest", "AnimationVisibleOk", "Ok")
-                    Return New ReadyState(ReadyState.EnuReadyState.Ok)
+                    Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
 
             Catch wEx As WindowsApplicationException
@@ -1354,8 +1354,8 @@ Namespace My.Component
         ''' <returns>ReadyState</returns>
         ''' <remarks></remarks>
         ''' -----------------------------------------------------------------------------
-        Friend Shared Function IsSlideMasterOK(ByVal resources As ResourceManager, ByVal presentation As PowerPoint.Presentation, _
-                                               ByVal countShapeD As Integer, ByVal numSlide As Integer, ByRef customLayout As PowerPoint.CustomLayout, _
+        Friend Shared Function IsSlideMasterOK(ByVal resources As ResourceManager, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation, _
+                                               ByVal countShapeD As Integer, ByVal numSlide As Integer, ByRef customLayout As Microsoft.Office.Interop.PowerPoint.CustomLayout, _
                                                Optional ByVal shapeLayout As Integer = 0, Optional ByVal numMaster As Integer = 1) As ReadyState
 
             ' Checks the design shapes first, then the slide's layout. The layout lookup is
@@ -1374,7 +1374,7 @@ Namespace My.Component
                 'Vérifie que les formes du design soient bonnes
                 If tagMyID.CheckDesignSM(presentation, countShapeD, 0).SlideMasterOk = False Then
                     Tracehelp.FinTrace("PreTest", "IsSlideMasterOK", "ShowDialogAndStartAgain")
-                    Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndStartAgain, mb)
+                    Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, mb)
                 End If
 
                 ' The layout is looked up by the slide's custom layout name inside master
@@ -1384,10 +1384,10 @@ Namespace My.Component
                 customLayout = oCommon.GetMasterCustomLayout(CType(presentation.Slides(numSlide).CustomLayout.Name, String), presentation, numMaster)
                 If tagMyID.CheckPresentationSlideMasterLayout(customLayout, shapeLayout) = False Then
                     Tracehelp.FinTrace("PreTest", "IsSlideMasterOK", "ShowDialogAndStartAgain")
-                    Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndStartAgain, mb)
+                    Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, mb)
                 Else
                     Tracehelp.FinTrace("PreTest", "IsSlideMasterOK", "Ok")
-                    Return New ReadyState(ReadyState.EnuReadyState.Ok)
+                    Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
 
             Catch wEx As WindowsApplicationException
@@ -1412,9 +1412,9 @@ Namespace My.Component
         ''' <returns>ReadyState</returns>
         ''' <remarks></remarks>
         ''' -----------------------------------------------------------------------------
-        Friend Shared Function IsSlideMasterOK(ByVal resources As ResourceManager, ByVal presentation As PowerPoint.Presentation, _
+        Friend Shared Function IsSlideMasterOK(ByVal resources As ResourceManager, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation, _
                                                ByVal iShapeCount As Integer, ByVal iSlide As Integer, _
-                                               ByVal iParagraph As Integer, ByRef oCustomLayout As PowerPoint.CustomLayout, _
+                                               ByVal iParagraph As Integer, ByRef oCustomLayout As Microsoft.Office.Interop.PowerPoint.CustomLayout, _
                                                ByVal iShapeLayout As Integer) As ReadyState
 
             ' Works like the other overload, but the master is fixed at 1 and a paragraph count is
@@ -1436,24 +1436,24 @@ Namespace My.Component
                 'Vérifie que les formes du slide master soient bonnes
                 If tagMyID.CheckDesignSM(presentation, iShapeCount, 0).SlideMasterOk = False Then
                     Tracehelp.FinTrace("PreTest", "IsSlideMasterOK", "ShowDialogAndStartAgain")
-                    Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndStartAgain, mb)
+                    Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, mb)
                 End If
 
                 'Vérifie que le layout soit bon
                 oCustomLayout = oCommon.GetMasterCustomLayout(CType(presentation.Slides(iSlide).CustomLayout.Name, String), presentation, 1)
                 If tagMyID.CheckPresentationSlideMasterLayout(oCustomLayout, iShapeLayout) = False Then
                     Tracehelp.FinTrace("PreTest", "IsSlideMasterOK", "ShowDialogAndStartAgain")
-                    Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndStartAgain, mb)
+                    Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, mb)
                 End If
 
                 'Vérifie qu'il y ait le bon nombre de paragraphs
-                If oCustomLayout.Shapes(2).TextFrame.TextRange.Paragraphs(-1, -1).Count <> iParagraph Or presentation.SlideMaster.TextStyles(PowerPoint.PpTextStyleType.ppBodyStyle).TextFrame.TextRange.Paragraphs(-1, -1).Count <> iParagraph Then
+                If oCustomLayout.Shapes(2).TextFrame.TextRange.Paragraphs(-1, -1).Count <> iParagraph Or presentation.SlideMaster.TextStyles(Microsoft.Office.Interop.PowerPoint.PpTextStyleType.ppBodyStyle).TextFrame.TextRange.Paragraphs(-1, -1).Count <> iParagraph Then
                     Tracehelp.FinTrace("PreTest", "IsSlideMasterOK", "ShowDialogAndStartAgain")
-                    Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndStartAgain, mb)
+                    Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, mb)
 
                 Else
                     Tracehelp.FinTrace("PreTest", "IsSlideMasterOK", "Ok")
-                    Return New ReadyState(ReadyState.EnuReadyState.Ok)
+                    Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
 
             Catch wEx As WindowsApplicationException
@@ -1484,7 +1484,7 @@ Namespace My.Component
         ''' <returns>Show a dialog box and start again if there is no series in the graph.</returns>
         ''' <remarks></remarks>
         ''' -----------------------------------------------------------------------------
-        Friend Shared Function SeriesGraph(ByVal resources As V1.AssignedUnit.ResourceManager, ByVal presentation As PowerPoint.Presentation, ByVal Paths As Paths) As ReadyState
+        Friend Shared Function SeriesGraph(ByVal resources As V1.AssignedUnit.ResourceManager, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation, ByVal Paths As Paths) As ReadyState
             Dim mb As New MessageBoxContent
             Tracehelp.DebutTrace("PreTest", "SeriesGraph")
 
@@ -1499,10 +1499,10 @@ Namespace My.Component
                     mb.Icon = MessageBoxIcon.Exclamation
 
                     Tracehelp.FinTrace("PreTest", "SeriesGraph", "ShowDialogAndStartAgain")
-                    Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndStartAgain, mb)
+                    Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, mb)
                 End If
                 Tracehelp.FinTrace("PreTest", "SeriesGraph", "Ok")
-                Return New ReadyState(ReadyState.EnuReadyState.Ok)
+                Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             Catch wEx As WindowsApplicationException
                 Tracehelp.FinTrace("PreTest", "SeriesGraph")
                 Throw
@@ -1522,7 +1522,7 @@ Namespace My.Component
         ''' <returns>PreTest.GraphInformation</returns>
         ''' <remarks></remarks>
         ''' -----------------------------------------------------------------------------
-        Private Shared Function GetGraphInformation(ByVal resources As V1.AssignedUnit.ResourceManager, ByVal presentation As PowerPoint.Presentation, ByVal Paths As Paths) As GraphInformation
+        Private Shared Function GetGraphInformation(ByVal resources As V1.AssignedUnit.ResourceManager, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation, ByVal Paths As Paths) As GraphInformation
             ' Saves a flat XML copy of the presentation as PowerPoint.xml in the folder given by
             ' Paths(resources), then reads chart data from that copy. The file stays on disk after
             ' the call. If the package has no part named /ppt/charts/chart1.xml, or that part has
@@ -1538,7 +1538,7 @@ Namespace My.Component
 
             Try
                 'Enregistre le XML
-                presentation.SaveCopyAs(workingFile, PowerPoint.PpSaveAsFileType.ppSaveAsXMLPresentation, MsoTriState.msoTriStateMixed)
+                presentation.SaveCopyAs(workingFile, Microsoft.Office.Interop.PowerPoint.PpSaveAsFileType.ppSaveAsXMLPresentation, MsoTriState.msoTriStateMixed)
                 xml.Load(workingFile)
 
                 'Initialisation
@@ -1630,7 +1630,7 @@ Namespace My.Component
         ''' <remarks></remarks>
         ''' -----------------------------------------------------------------------------
         Friend Shared Function NewShapeInMask(ByVal resources As ResourceManager, _
-                                       ByVal nNumMaster As Integer, ByVal presentation As PowerPoint.Presentation, ByVal iSlide As Integer, _
+                                       ByVal nNumMaster As Integer, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation, ByVal iSlide As Integer, _
                                        Optional ByVal iShapeDM As Integer = 0, Optional ByVal iShapeDispo As Integer = 0) As ReadyState
             ' Fails when the slide master of design nNumMaster, or the custom layout used by slide
             ' iSlide within that master, holds any shape without an Identite tag, or when the
@@ -1638,7 +1638,7 @@ Namespace My.Component
             ' Designs and Slides.
             Dim mb As New MessageBoxContent
             Dim oCommon As New Tools.Common
-            Dim oCustomlayout As PowerPoint.CustomLayout
+            Dim oCustomlayout As Microsoft.Office.Interop.PowerPoint.CustomLayout
             Dim iShapeMaskCount As Integer = 0
             Tracehelp.DebutTrace("PreTest", "NewShapeInMask")
 
@@ -1654,7 +1654,7 @@ Namespace My.Component
                     'ON vérifie s'il y a une nouvelle forme ajoutée dans le slideMaster 
                     If presentation.Designs(nNumMaster).SlideMaster.Shapes(iShape).Tags.Item("Identite") = "" Then
                         Tracehelp.FinTrace("PreTest", "NewShapeInMask", "ShowDialogAndStartAgain")
-                        Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndStartAgain, mb)
+                        Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, mb)
                     Else
                         'on compte le nombre de formes originales contenus dans le master (les formes du hors slides)
                         iShapeMaskCount += 1
@@ -1669,17 +1669,17 @@ Namespace My.Component
                 For iCL As Integer = 1 To oCustomlayout.Shapes.Count
                     If oCustomlayout.Shapes(iCL).Tags.Item("Identite") = "" Then
                         Tracehelp.FinTrace("PreTest", "NewShapeInMask", "ShowDialogAndStartAgain")
-                        Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndStartAgain, mb)
+                        Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, mb)
                     End If
                 Next
 
                 'On vérifie en suite s'il y a trop de formes dans le schéma maître ou ds le schéma de disposition
                 If (iShapeDM <> 0 Or iShapeDispo <> 0) AndAlso (iShapeMaskCount > iShapeDM Or oCustomlayout.Shapes.Count > iShapeDispo) Then
                     Tracehelp.FinTrace("PreTest", "NewShapeInMask", "ShowDialogAndStartAgain")
-                    Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndStartAgain, mb)
+                    Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, mb)
                 Else
                     Tracehelp.FinTrace("PreTest", "NewShapeInMask", "Ok")
-                    Return New ReadyState(ReadyState.EnuReadyState.Ok, mb)
+                    Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok, mb)
                 End If
 
             Catch wEx As WindowsApplicationException
@@ -1707,7 +1707,7 @@ Namespace My.Component
         ''' <returns>ReadyState</returns>
         ''' <remarks></remarks>
         ''' -----------------------------------------------------------------------------
-        Friend Shared Function isTableOk(ByVal resources As ResourceManager, ByVal presentation As PowerPoint.Presentation, ByVal iNumSlide As Integer, _
+        Friend Shared Function isTableOk(ByVal resources As ResourceManager, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation, ByVal iNumSlide As Integer, _
                                          ByVal iShapeIndex As Integer, ByVal iCountColumn As Integer, ByVal iCountRow As Integer) As ReadyState
 
             Dim oMessageBox As New MessageBoxContent
@@ -1720,7 +1720,7 @@ Namespace My.Component
                 ' here so a wrong shape fails with a message instead of being wrapped as an error.
                 ' Other exception types still reach the outer catch.
                 Try
-                    Dim oTable As PowerPoint.Table = presentation.Slides(iNumSlide).Shapes(iShapeIndex).Table
+                    Dim oTable As Microsoft.Office.Interop.PowerPoint.Table = presentation.Slides(iNumSlide).Shapes(iShapeIndex).Table
                 Catch ex1 As System.Runtime.InteropServices.COMException
                     oMessageBox.Message = resources.GetStringValue("General_Message_D")
                     oMessageBox.Title = resources.GetStringValue("MessageBox_Title_Warning")
@@ -1728,7 +1728,7 @@ Namespace My.Component
                     oMessageBox.Icon = MessageBoxIcon.Exclamation
 
                     Tracehelp.FinTrace("PreTest", "isTableOk", "ShowDialogAndStartAgain")
-                    Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndStartAgain, oMessageBox)
+                    Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, oMessageBox)
                 End Try
 
                 'vérifie que le nombre de colonnes et de lignes sont correctes
@@ -1741,7 +1741,7 @@ Namespace My.Component
                 Try
                     'vérifie qu'il y a le nombre de colonnes correct
                     For iColumn As Integer = 1 To iCountColumn Step 1
-                        Dim oColumn As PowerPoint.Column = presentation.Slides(iNumSlide).Shapes.Item(iShapeIndex).Table.Columns.Item(iColumn)
+                        Dim oColumn As Microsoft.Office.Interop.PowerPoint.Column = presentation.Slides(iNumSlide).Shapes.Item(iShapeIndex).Table.Columns.Item(iColumn)
                     Next
                 Catch ex As Exception
                     bAllOk = False
@@ -1754,11 +1754,11 @@ Namespace My.Component
                     oMessageBox.Icon = MessageBoxIcon.Exclamation
 
                     Tracehelp.FinTrace("PreTest", "isTableOk", "ShowDialogAndStartAgain")
-                    Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndStartAgain, oMessageBox)
+                    Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, oMessageBox)
                 End If
 
                 Tracehelp.FinTrace("PreTest", "isTableOk", "Ok")
-                Return New ReadyState(ReadyState.EnuReadyState.Ok)
+                Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             Catch wEx As WindowsApplicationException
                 Tracehelp.FinTrace("PreTest", "isTableOk")
@@ -1785,7 +1785,7 @@ Namespace My.Component
         ''' tabAnimation is assigned only when the ribbon tab list is found; otherwise it keeps the
         ''' caller's value.
         ''' </summary>
-        Friend Shared Function HasNumberAnimationsVisible(ByVal resources As ResourceManager, ByVal presentation As PowerPoint.Presentation, ByRef tabAnimation As AutomationElement, ByRef isVisibleAnimationPane As Boolean, ByRef isTabAnimationSelected As Boolean) As Boolean
+        Friend Shared Function HasNumberAnimationsVisible(ByVal resources As ResourceManager, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation, ByRef tabAnimation As AutomationElement, ByRef isVisibleAnimationPane As Boolean, ByRef isTabAnimationSelected As Boolean) As Boolean
             Dim oDialogBox As New Tools.DialogBox
             Dim countAnimationVisible As Boolean = False
             Dim tabHome As AutomationElement = Nothing
@@ -1798,7 +1798,7 @@ Namespace My.Component
                 ' False. An exception while reading the sequence has the same effect, so the
                 ' result can then only be False. An empty main sequence returns False at once,
                 ' before the pane state or the ribbon is read and before any ByRef output is set.
-                If presentation.Windows.Count > 0 AndAlso presentation.Windows(1).ViewType = PowerPoint.PpViewType.ppViewNormal Then
+                If presentation.Windows.Count > 0 AndAlso presentation.Windows(1).ViewType = Microsoft.Office.Interop.PowerPoint.PpViewType.ppViewNormal Then
                     Try
                         If presentation.Windows(1).Selection.SlideRange.TimeLine.MainSequence.Count > 0 Then
                             countAnimationVisible = True

@@ -173,7 +173,7 @@ Namespace My.Component
             End Try
         End Sub
 
-        Friend Shared Sub CloseWorkingFile(resources As V1.ResourceManager, ByVal nbFile As Integer)
+        Friend Shared Function CloseWorkingFile(resources As V1.ResourceManager, Optional ByVal nbFile As Integer = 1) As ReadyState
             Dim pres As Presentation
             Tracehelp.DebutTrace("TestComplete", "CloseWorkingFile")
             Try
@@ -195,7 +195,7 @@ Namespace My.Component
                                 ' folder before closing, so the working file itself is no longer
                                 ' held open. DeleteComplete skips names containing "enitmp_", so
                                 ' these copies never make it report a failed delete.
-                                pres.SaveAs(Path.Combine(pres.Path, ("enitmp_" & randomNumber(pres).ToString & ".pptx")), PowerPoint.PpSaveAsFileType.ppSaveAsDefault)
+                                pres.SaveAs(Path.Combine(pres.Path, ("enitmp_" & randomNumber(pres).ToString & ".pptx")), Microsoft.Office.Interop.PowerPoint.PpSaveAsFileType.ppSaveAsDefault)
                                 If isVisible Then
                                     TestComplete.WarningDeleteSignatures(True)
                                 End If
@@ -207,7 +207,7 @@ Namespace My.Component
                                 For Each ww As DocumentWindow In pres.Windows
                                     ww.Activate()
                                     Thread.Sleep(1000)
-                                    Dim commonTools As Common = New Common()
+                                    Dim commonTools As Tools.Common = New Tools.Common()
                                     commonTools.disableBackstageMode(resources)
                                     Thread.Sleep(1000)
                                 Next
@@ -216,6 +216,8 @@ Namespace My.Component
                         End If
                     Next
                 Next
+                Tracehelp.FinTrace("TestComplete", "CloseWorkingFile", "Ok")
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             Catch wae As WindowsApplicationException
                 Tracehelp.FinTrace("TestComplete", "CloseWorkingFile")
                 Throw
@@ -227,7 +229,7 @@ Namespace My.Component
                 Tracehelp.FinTrace("TestComplete", "CloseWorkingFile")
                 Throw appException
             End Try
-        End Sub
+        End Function
 
         Friend Shared Function CloseOtherFiles(ByVal resources As V1.ResourceManager) As ReadyState
             Dim msgContent As MessageBoxContent = New MessageBoxContent()
@@ -316,10 +318,10 @@ Namespace My.Component
                         Tracehelp.FinTrace("TestComplete", "CommonTasks", "Ok")
                         Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
-                    ' Any state other than busy or ready yields None and does nothing.
+                    ' Any state other than busy or ready yields Ko and does nothing.
                     Case Else
                         Tracehelp.FinTrace("TestComplete", "CommonTasks", "None")
-                        Return New ReadyState(ReadyState.EnuReadyState.None)
+                        Return New ReadyState(ReadyState.EnuReadyState.Ko)
 
                 End Select
             Catch wae As WindowsApplicationException
@@ -446,7 +448,7 @@ Namespace My.Component
                             pres.Slides(1).Delete()
                         Next
                         Thread.Sleep(100)
-                        pres.SaveAs(Path.Combine(pathNewFile, ("enitmp_" & randomNumber(pres).ToString & ".pptx")), PowerPoint.PpSaveAsFileType.ppSaveAsDefault)
+                        pres.SaveAs(Path.Combine(pathNewFile, ("enitmp_" & randomNumber(pres).ToString & ".pptx")), Microsoft.Office.Interop.PowerPoint.PpSaveAsFileType.ppSaveAsDefault)
                         pres.Close()
                     End If
                 Next
@@ -465,7 +467,7 @@ Namespace My.Component
 
         Friend Shared Sub CloseAllFilesWithName(ByVal nameFile As String)
             Dim nameFileWanted As String = String.Empty
-            Dim commonTools As Common = New Common()
+            Dim commonTools As Tools.Common = New Tools.Common()
             Dim index As Integer = -1
             Tracehelp.DebutTrace("TestComplete", "CloseAllFilesWithName")
             Try

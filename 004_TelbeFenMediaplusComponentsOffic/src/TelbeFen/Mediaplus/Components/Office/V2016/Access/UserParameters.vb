@@ -12,7 +12,7 @@ Public Class UserParameters
     ''' ShowToolTips is text, not Boolean, and starts as "".
     ''' </summary>
     Private pisShowToolTips As String = String.Empty
-    Private pisRegTrustedPath_KeyName As Common.regState ' trusted locations in office
+    Private pisRegTrustedPath_KeyName As Tools.Common.regState ' trusted locations in office
     ''' <summary>
     ''' Margins are 0 until set.
     ''' </summary>
@@ -33,11 +33,11 @@ Public Class UserParameters
     ''' <summary>
     ''' Reads and writes pisRegTrustedPath_KeyName, despite the different property name.
     ''' </summary>
-    Public Property regTrustedBar_Value() As Common.regState
+    Public Property regTrustedBar_Value() As Tools.Common.regState
         Get
             Return pisRegTrustedPath_KeyName
         End Get
-        Set(ByVal Value As Common.regState)
+        Set(ByVal Value As Tools.Common.regState)
             pisRegTrustedPath_KeyName = Value
         End Set
     End Property

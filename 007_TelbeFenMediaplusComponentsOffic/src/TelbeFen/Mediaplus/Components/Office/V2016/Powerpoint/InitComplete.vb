@@ -16,7 +16,7 @@ Imports TelbeFen.Common
 Imports TelbeFen.Mediaplus.Client.Plugin.Base.ComponentTemplates.Template
 Imports TelbeFen.Mediaplus.Components.Office.V2016.Powerpoint.Component
 
-Namespace Global.TelbeFen.Mediaplus.Components.Office.V2016.Powerpoint
+Namespace Global.TelbeFen.Mediaplus.Components.Office.V2016.Powerpoint.AssignedUnits.My.Component
 
     Friend NotInheritable Class InitComplete
         ''' <summary>
@@ -47,7 +47,7 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2016.Powerpoint
             Return tag.TagPresentationSlides(presentation)
         End Function
 
-        Friend Shared Function FinalTasks(ByVal resources As Client.Plugin.Base.V1.AssignedUnit.ResourceManager, ByVal paths As Component.Paths) As Client.Plugin.Base.AssignedUnit.ReadyState
+        Friend Shared Function FinalTasks(ByVal resources As Client.Plugin.Base.V1.AssignedUnit.ResourceManager, ByVal paths As Global.TelbeFen.Mediaplus.Components.Office.V2016.Powerpoint.Component.Paths) As Client.Plugin.Base.AssignedUnit.ReadyState
             Tracehelp.DebutTrace("InitComplete", "FinalTasks")
 
             Try
@@ -60,7 +60,7 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2016.Powerpoint
 
                 Tracehelp.FinTrace("InitComplete", "FinalTasks", "Ok")
 
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.State_OK)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             Catch jalralorEx As WindowsApplicationException
                 Tracehelp.FinTrace("InitComplete", "FinalTasks")
@@ -125,7 +125,7 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2016.Powerpoint
 
 #Region "Méthodes Communes"
 
-        Friend Shared Function CommonTasks(ByVal resources As Client.Plugin.Base.V1.AssignedUnit.ResourceManager, ByVal paths As Component.Paths) As Client.Plugin.Base.AssignedUnit.ReadyState
+        Friend Shared Function CommonTasks(ByVal resources As Client.Plugin.Base.V1.AssignedUnit.ResourceManager, ByVal paths As Global.TelbeFen.Mediaplus.Components.Office.V2016.Powerpoint.Component.Paths) As Client.Plugin.Base.AssignedUnit.ReadyState
             Tracehelp.DebutTrace("Init", "CommonTasks")
 
             Try
@@ -147,7 +147,7 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2016.Powerpoint
 
                 Tracehelp.FinTrace("Init", "CommonTasks", "Ok")
 
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.State_OK)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             Catch jalralorEx As WindowsApplicationException
                 Tracehelp.FinTrace("Init", "CommonTasks")
@@ -161,7 +161,7 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2016.Powerpoint
             End Try
         End Function
 
-        Friend Shared Sub FinalTasks(ByVal resources As Client.Plugin.Base.V1.AssignedUnit.ResourceManager, ByVal path As Component.Paths, ByVal userParameters As AssignedUnits.Tools.UserParameters)
+        Friend Shared Function FinalTasks(ByVal resources As Client.Plugin.Base.V1.AssignedUnit.ResourceManager, ByVal path As Global.TelbeFen.Mediaplus.Components.Office.V2016.Powerpoint.Component.Paths, ByVal userParameters As AssignedUnits.Tools.UserParameters) As Client.Plugin.Base.AssignedUnit.ReadyState
             Dim registre As RegistryKey = Nothing
             Tracehelp.DebutTrace("Init", "FinalTasks")
 
@@ -196,6 +196,8 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2016.Powerpoint
                     registre.SetValue("ScreenTipScheme", 0, RegistryValueKind.DWord)
                     registre.Close()
                 End If
+                Tracehelp.FinTrace("Init", "FinalTasks", "Ok")
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             Catch jalralorEx As WindowsApplicationException
                 Tracehelp.FinTrace("Init", "FinalTasks")
@@ -210,15 +212,17 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2016.Powerpoint
                 registre = Nothing
 
             End Try
-        End Sub
+        End Function
 #End Region
 
 #Region "Méthodes spécifiques"
 
-        Friend Shared Sub SaveParamPresentation(ByVal userparameters As AssignedUnits.Tools.UserParameters)
+        Friend Shared Function SaveParamPresentation(ByVal userparameters As AssignedUnits.Tools.UserParameters) As Client.Plugin.Base.AssignedUnit.ReadyState
 
             Try
                 Tracehelp.DebutTrace("Init", "SaveParamPresentation")
+                Tracehelp.FinTrace("Init", "SaveParamPresentation", "Ok")
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             Catch jalralorEx As WindowsApplicationException
                 Tracehelp.FinTrace("Init", "SaveParamPresentation")
@@ -229,12 +233,12 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2016.Powerpoint
                 Tracehelp.FinTrace("Init", "SaveParamPresentation")
                 Throw jalralorNEx
             End Try
-        End Sub
+        End Function
 
 #End Region
 
 #Region "Méthodes internes"
-        Public Shared Function openFile(ByVal file As String, ByVal resources As Client.Plugin.Base.V1.AssignedUnit.ResourceManager, ByVal paths As Component.Paths) As Presentation
+        Public Shared Function openFile(ByVal file As String, ByVal resources As Client.Plugin.Base.V1.AssignedUnit.ResourceManager, ByVal paths As Global.TelbeFen.Mediaplus.Components.Office.V2016.Powerpoint.Component.Paths) As Presentation
             ' on ouvre le fichier copié
             Dim myPresentation As Presentation = Nothing
             ' Makes up to 50 attempts 100 ms apart, about 5 seconds, in case the copied file

@@ -49,7 +49,7 @@ Public Class Manager
 
     Protected Overrides Sub SetPaths()
         ' The field is set to a Component.Paths before the base runs, so the shadowed Paths
-        ' property returns this type for GetWordBlankPath and GetTemplateFolder.
+        ' property returns this type for WorkingFolder and TemplateFolder.
         Paths = New Component.Paths
         MyBase.SetPaths()
     End Sub
@@ -103,9 +103,9 @@ Public Class Manager
 
                     t.Start()
 
-                    ' The handle comes from the process whose id ResourceManager.processId holds;
+                    ' The handle comes from the PowerPoint process ApplicationManager holds;
                     ' this whole step runs only for unit 4x6101.
-                    Dim hw As IntPtr = System.Diagnostics.Process.GetProcessById(ResourceManager.processId).MainWindowHandle
+                    Dim hw As IntPtr = System.Diagnostics.Process.GetProcessById(My.Component.ApplicationManager.getProcess.Id).MainWindowHandle
 
                     replase.setForeGroundHwnd(hw)
 
@@ -176,8 +176,8 @@ Public Class Manager
 
         ' Temporary files are removed only once the busy check has passed and the quit will go
         ' ahead.
-        My.Component.ApplicationManager.deleteJALRALORTempFile(Paths.GetWordBlankPath(MyBase.CurrentAU.Resources))
-        My.Component.ApplicationManager.deleteJALRALORTempFile(Paths.GetTemplateFolder(MyBase.CurrentAU.Resources))
+        My.Component.ApplicationManager.deleteJALRALORTempFile(Paths.WorkingFolder(MyBase.CurrentAU.Resources))
+        My.Component.ApplicationManager.deleteJALRALORTempFile(Paths.TemplateFolder(MyBase.CurrentAU.Resources))
 
         Tracehelp.FinTrace([GetType]().ToString(), "BeforeQuit", True)
         Return True
@@ -235,7 +235,7 @@ Public Class Manager
         MyBase.MessageBoxOnShown(sender, e)
         ' The wait dialog is closed while a message box is on screen; MessageBoxOnClosed reopens
         ' it afterwards.
-        My.Component.ApplicationManager.CloseWaitDialog(Base.V1.Forms.WaitDialogManager.WaitDialogShowState.CloseMessageID)
+        My.Component.ApplicationManager.CloseWaitDialog(Base.V1.Forms.WaitDialogManager.WaitDialogShowState.AfterQuitExercice)
     End Sub
 
     ''' <summary>
@@ -256,17 +256,17 @@ Public Class Manager
         ' was first started with.
         Select Case currentMode
 
-            Case Base.V1.Forms.WaitDialogManager.WaitDialogShowState.ShowGotoNextAU
-                My.Component.ApplicationManager.StartWaitDialog(Base.V1.Forms.WaitDialogManager.WaitDialogShowState.ShowGotoNextAU, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 2000, 1000)
+            Case Base.V1.Forms.WaitDialogManager.WaitDialogShowState.GoToNextAU
+                My.Component.ApplicationManager.StartWaitDialog(Base.V1.Forms.WaitDialogManager.WaitDialogShowState.GoToNextAU, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 2000, 1000)
 
-            Case Base.V1.Forms.WaitDialogManager.WaitDialogShowState.ShowStartAgain
-                My.Component.ApplicationManager.StartWaitDialog(Base.V1.Forms.WaitDialogManager.WaitDialogShowState.ShowStartAgain, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 2000, 1000)
+            Case Base.V1.Forms.WaitDialogManager.WaitDialogShowState.StartAgainExercice
+                My.Component.ApplicationManager.StartWaitDialog(Base.V1.Forms.WaitDialogManager.WaitDialogShowState.StartAgainExercice, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 2000, 1000)
 
-            Case Base.V1.Forms.WaitDialogManager.WaitDialogShowState.ShowTestComplete
-                My.Component.ApplicationManager.StartWaitDialog(Base.V1.Forms.WaitDialogManager.WaitDialogShowState.ShowTestComplete, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 0, 1000)
+            Case Base.V1.Forms.WaitDialogManager.WaitDialogShowState.TestCompleteCurrentAU
+                My.Component.ApplicationManager.StartWaitDialog(Base.V1.Forms.WaitDialogManager.WaitDialogShowState.TestCompleteCurrentAU, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 0, 1000)
 
-            Case Base.V1.Forms.WaitDialogManager.WaitDialogShowState.ShowTestCurrentAU
-                My.Component.ApplicationManager.StartWaitDialog(Base.V1.Forms.WaitDialogManager.WaitDialogShowState.ShowTestCurrentAU, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 0, 1000)
+            Case Base.V1.Forms.WaitDialogManager.WaitDialogShowState.TestCurrentAU
+                My.Component.ApplicationManager.StartWaitDialog(Base.V1.Forms.WaitDialogManager.WaitDialogShowState.TestCurrentAU, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 0, 1000)
 
         End Select
     End Sub
@@ -280,14 +280,14 @@ Public Class Manager
         If pioOptions.UseWaitDialog Then
             ' The mode is recorded before the dialog starts so that a message box shown during the
             ' base call can reopen this same dialog when it closes.
-            currentMode = Base.V1.Forms.WaitDialogManager.WaitDialogShowState.ShowGotoNextAU
-            My.Component.ApplicationManager.StartWaitDialog(Base.V1.Forms.WaitDialogManager.WaitDialogShowState.ShowGotoNextAU, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 2000, 1000)
+            currentMode = Base.V1.Forms.WaitDialogManager.WaitDialogShowState.GoToNextAU
+            My.Component.ApplicationManager.StartWaitDialog(Base.V1.Forms.WaitDialogManager.WaitDialogShowState.GoToNextAU, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 2000, 1000)
         End If
 
         MyBase.ManageGoToNextAU()
 
         ' The close runs even when UseWaitDialog is False.
-        My.Component.ApplicationManager.CloseWaitDialog(Base.V1.Forms.WaitDialogManager.WaitDialogShowState.ShowGotoNextAU)
+        My.Component.ApplicationManager.CloseWaitDialog(Base.V1.Forms.WaitDialogManager.WaitDialogShowState.GoToNextAU)
     End Sub
 
     ''' <summary>
@@ -297,15 +297,15 @@ Public Class Manager
     Protected Overrides Function ManageTestCurrentAU() As Boolean
         If pioOptions.UseWaitDialog Then
             ' The mode is recorded for MessageBoxOnClosed, as in ManageGoToNextAU.
-            currentMode = Base.V1.Forms.WaitDialogManager.WaitDialogShowState.ShowTestCurrentAU
-            My.Component.ApplicationManager.StartWaitDialog(Base.V1.Forms.WaitDialogManager.WaitDialogShowState.ShowTestCurrentAU, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 0, 1000)
+            currentMode = Base.V1.Forms.WaitDialogManager.WaitDialogShowState.TestCurrentAU
+            My.Component.ApplicationManager.StartWaitDialog(Base.V1.Forms.WaitDialogManager.WaitDialogShowState.TestCurrentAU, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 0, 1000)
         End If
 
         ' The result of the base test is kept and returned after the dialog is closed.
         Dim result As Boolean = MyBase.ManageTestCurrentAU()
 
 
-        My.Component.ApplicationManager.CloseWaitDialog(Base.V1.Forms.WaitDialogManager.WaitDialogShowState.ShowTestCurrentAU)
+        My.Component.ApplicationManager.CloseWaitDialog(Base.V1.Forms.WaitDialogManager.WaitDialogShowState.TestCurrentAU)
 
         Return result
     End Function
@@ -317,14 +317,14 @@ Public Class Manager
     Protected Overrides Function ManageTestCompleteCurrentAU() As Boolean
         If pioOptions.UseWaitDialog Then
             ' The mode is recorded for MessageBoxOnClosed, as in ManageGoToNextAU.
-            currentMode = Base.V1.Forms.WaitDialogManager.WaitDialogShowState.ShowTestComplete
-            My.Component.ApplicationManager.StartWaitDialog(Base.V1.Forms.WaitDialogManager.WaitDialogShowState.ShowTestComplete, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 0, 1000)
+            currentMode = Base.V1.Forms.WaitDialogManager.WaitDialogShowState.TestCompleteCurrentAU
+            My.Component.ApplicationManager.StartWaitDialog(Base.V1.Forms.WaitDialogManager.WaitDialogShowState.TestCompleteCurrentAU, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 0, 1000)
         End If
 
         Dim result As Boolean = MyBase.ManageTestCompleteCurrentAU()
 
 
-        My.Component.ApplicationManager.CloseWaitDialog(Base.V1.Forms.WaitDialogManager.WaitDialogShowState.ShowTestComplete)
+        My.Component.ApplicationManager.CloseWaitDialog(Base.V1.Forms.WaitDialogManager.WaitDialogShowState.TestCompleteCurrentAU)
 
         Return result
     End Function
@@ -336,13 +336,13 @@ Public Class Manager
     Protected Overrides Sub FormsManagerOnStartAgain()
         If pioOptions.UseWaitDialog Then
             ' The mode is recorded for MessageBoxOnClosed, as in ManageGoToNextAU.
-            currentMode = Base.V1.Forms.WaitDialogManager.WaitDialogShowState.ShowStartAgain
-            My.Component.ApplicationManager.StartWaitDialog(Base.V1.Forms.WaitDialogManager.WaitDialogShowState.ShowStartAgain, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 2000, 1000)
+            currentMode = Base.V1.Forms.WaitDialogManager.WaitDialogShowState.StartAgainExercice
+            My.Component.ApplicationManager.StartWaitDialog(Base.V1.Forms.WaitDialogManager.WaitDialogShowState.StartAgainExercice, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 2000, 1000)
         End If
 
         MyBase.FormsManagerOnStartAgain()
 
-        My.Component.ApplicationManager.CloseWaitDialog(Base.V1.Forms.WaitDialogManager.WaitDialogShowState.ShowStartAgain)
+        My.Component.ApplicationManager.CloseWaitDialog(Base.V1.Forms.WaitDialogManager.WaitDialogShowState.StartAgainExercice)
     End Sub
 
     ''' <summary>
@@ -353,7 +353,7 @@ Public Class Manager
         MyBase.FormsManagerOnQuit()
         ' No wait dialog is started for quitting; this only closes whatever dialog is still open
         ' once the base quit handling has run.
-        My.Component.ApplicationManager.CloseWaitDialog(Base.V1.Forms.WaitDialogManager.WaitDialogShowState.CloseMessageID)
+        My.Component.ApplicationManager.CloseWaitDialog(Base.V1.Forms.WaitDialogManager.WaitDialogShowState.AfterQuitExercice)
     End Sub
 
     ''' <summary>
@@ -364,7 +364,7 @@ Public Class Manager
     Private Sub ThrowException(SerializedException As String) Handles MyBase.ExceptionThrown
         ' Any exception raised by the base class closes the wait dialog, so the dialog does not
         ' stay on screen after an error.
-        My.Component.ApplicationManager.CloseWaitDialog(Base.V1.Forms.WaitDialogManager.WaitDialogShowState.CloseMessageID)
+        My.Component.ApplicationManager.CloseWaitDialog(Base.V1.Forms.WaitDialogManager.WaitDialogShowState.AfterQuitExercice)
     End Sub
 
 

@@ -75,7 +75,7 @@ Friend Class AU2x6603
     ''' <summary>
     ''' reference vers la presentation en cours
     ''' </summary>
-    Private presentation As PowerPoint.Presentation = Nothing
+    Private presentation As Microsoft.Office.Interop.PowerPoint.Presentation = Nothing
 
     Protected Shadows Property Paths() As Component.Paths
         'Surcharge l'objet Path pour revenir sur une classe spécifique
@@ -98,20 +98,20 @@ Friend Class AU2x6603
     '''  d’apprentissage ou à corriger des problèmes de configuration de sa machine.</summary>
     Public Overrides Function PreInit() As Base.AssignedUnit.ReadyState
 
-        DebutTrace(Me.GetType().ToString(), "PreInit")
+        Tools.Tracehelp.DebutTrace(Me.GetType().ToString(), "PreInit")
         Try
 
             'Vérify if PowerPoint is opened
             Dim state = My.Component.PreInit.isApplicationInstalled(Resources)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OkToStart Then
-                FinTrace(Me.GetType().ToString(), "PreInit")
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return state
             End If
 
             'Vérify if PowerPoint.dlg is opened
             state = My.Component.PreInit.IsDialogBoxClosed(Resources)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OkToStart Then
-                FinTrace(Me.GetType().ToString(), "PreInit")
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return state
             End If
 
@@ -123,14 +123,14 @@ Friend Class AU2x6603
 
             ' restauration de certains paramètres application powerpoint
             state = My.Component.PreInit.FinalTasks(Resources)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OkToStart Then
-                FinTrace(Me.GetType().ToString(), "PreInit")
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return state
             End If
 
         Catch ex As WindowsApplicationException
 
-            FinTrace(Me.GetType().ToString(), "PreInit")
+            Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
             Throw
 
         Catch ex As Exception
@@ -139,12 +139,12 @@ Friend Class AU2x6603
                 + Me.GetType().ToString(), ex)
             newEx.ErrorNumber = enuExceptionNumber.AU2x6603_PreInit_Error
             Trace.TraceError("Error : " + newEx.ToString())
-            FinTrace(Me.GetType().ToString(), "PreInit")
+            Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
             Throw newEx
 
         End Try
 
-        FinTrace(Me.GetType().ToString(), "PreInit")
+        Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
         Return MyBase.PreInit()
 
     End Function
@@ -161,35 +161,35 @@ Friend Class AU2x6603
     Public Overrides Function Init() As AssignedUnit.ReadyState
         'copier les fichiers de Base si présents
 
-        DebutTrace(Me.GetType().ToString(), "Init")
-        Dim file As Component.FileInfos
-        Dim workingFiles As Component.FolderInfos
+        Tools.Tracehelp.DebutTrace(Me.GetType().ToString(), "Init")
+        Dim file As Base.Component.FileInfos
+        Dim workingFiles As Base.Component.FolderInfos
         Try
 
             Dim state As AssignedUnit.ReadyState
             state = My.Component.Init.CommonTasks(Resources, Paths)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OkToStart Then
-                FinTrace(Me.GetType().ToString(), "Init")
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Init")
                 Return state
             End If
 
-            workingFiles = New Component.FolderInfos
+            workingFiles = New Base.Component.FolderInfos
             workingFiles.SourceFolder = Paths.SourceFilePath
             workingFiles.DestinationFolder = Paths(Resources)
-            file = New Component.FileInfos(CType(Resources, V1.ResourceManager).GetStringValue("File_SourceName_1"), CType(Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            file = New Base.Component.FileInfos(CType(Resources, V1.ResourceManager).GetStringValue("File_SourceName_1"), CType(Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
 
             workingFiles.FileInfosList.Add(file)
-            Component.FileSystem.FileCopy(workingFiles, False)
+            Base.Component.FileSystem.FileCopy(workingFiles, False)
 
             'activer PowerPoint
             My.Component.ApplicationManager.Application.Activate()
 
             'ouvrir le fichier PowerPoint App_Files_Fichier
-            presentation = My.Component.ApplicationManager.Application.Presentations.Open(Paths.WorkingFile(Resources, CType(Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1")), Core.MsoTriState.msoFalse, Core.MsoTriState.msoFalse, Core.MsoTriState.msoTrue)
+            presentation = My.Component.ApplicationManager.Application.Presentations.Open(Paths.WorkingFile(Resources, CType(Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1")), Microsoft.Office.Core.MsoTriState.msoFalse, Microsoft.Office.Core.MsoTriState.msoFalse, Microsoft.Office.Core.MsoTriState.msoTrue)
 
             If (presentation IsNot Nothing) Then
                 'agrandir PowerPoint à l'écran
-                My.Component.ApplicationManager.Application.ActiveWindow.WindowState = PowerPoint.PpWindowState.ppWindowMaximized
+                My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Microsoft.Office.Interop.PowerPoint.PpWindowState.ppWindowMaximized
             End If
 
             My.Component.Init.SaveParamPresentation(Me.userParameters)
@@ -199,7 +199,7 @@ Friend Class AU2x6603
 
         Catch ex As WindowsApplicationException
 
-            FinTrace(Me.GetType().ToString(), "Init")
+            Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Init")
             Throw
 
         Catch ex As Exception
@@ -208,7 +208,7 @@ Friend Class AU2x6603
                 + Me.GetType().ToString(), ex)
             newEx.ErrorNumber = enuExceptionNumber.AU2x6603_Init_Error
             Trace.TraceError("Error : " + newEx.ToString())
-            FinTrace(Me.GetType().ToString(), "Init")
+            Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Init")
             Throw newEx
 
         Finally
@@ -217,7 +217,7 @@ Friend Class AU2x6603
 
         End Try
 
-        FinTrace(Me.GetType().ToString(), "Init")
+        Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Init")
         Return MyBase.Init()
 
     End Function
@@ -230,28 +230,28 @@ Friend Class AU2x6603
     ''' attendant la bonne intervention (ex. attendre que la fenêtre de dialogue requise par cette fonction apparaisse)</summary>
     Public Overrides Function InitComplete() As AssignedUnit.ReadyState
 
-        DebutTrace(Me.GetType().ToString(), "InitComplete")
+        Tools.Tracehelp.DebutTrace(Me.GetType().ToString(), "InitComplete")
         Try
 
             'Attend que la présentation soit ouverte
             My.Component.InitComplete.CommonTasks(presentation)
 
             'active la diapo 1 en mode normal
-            My.Component.InitComplete.ActiveSlide(PowerPoint.PpViewType.ppViewNormal, 1, True)
+            My.Component.InitComplete.ActiveSlide(Microsoft.Office.Interop.PowerPoint.PpViewType.ppViewNormal, 1, True)
 
             'Sauvegarde du document
             My.Component.ApplicationManager.Application.CommandBars.ExecuteMso("FileSave")
 
             'Vérifie l'état avant de terminer la phase de l'initComplete
             Dim state = My.Component.InitComplete.FinalTasks(Resources, Paths)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OkToStart Then
-                FinTrace(Me.GetType().ToString(), "InitComplete")
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return state
             End If
 
         Catch ex As WindowsApplicationException
 
-            FinTrace(Me.GetType().ToString(), "InitComplete")
+            Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "InitComplete")
             Throw
 
         Catch ex As Exception
@@ -260,12 +260,12 @@ Friend Class AU2x6603
                 + Me.GetType().ToString(), ex)
             newEx.ErrorNumber = enuExceptionNumber.AU2x6603_InitComplete_Error
             Trace.TraceError("Error : " + newEx.ToString())
-            FinTrace(Me.GetType().ToString(), "InitComplete")
+            Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "InitComplete")
             Throw newEx
 
         End Try
 
-        FinTrace(Me.GetType().ToString(), "InitComplete")
+        Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "InitComplete")
         Return MyBase.InitComplete()
 
     End Function
@@ -277,27 +277,27 @@ Friend Class AU2x6603
     ''' ensuite le test devra juste évaluer cet état.</summary>
     Public Overrides Function PreTest() As Base.AssignedUnit.ReadyState
 
-        DebutTrace(Me.GetType().ToString(), "PreTest")
+        Tools.Tracehelp.DebutTrace(Me.GetType().ToString(), "PreTest")
         Try
 
             'Vérify if PowerPoint is opened
             Dim state As AssignedUnit.ReadyState
             state = IsPowerPointOpened()
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OkToStart Then
-                FinTrace(Me.GetType().ToString(), "PreTest")
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return state
             End If
 
             'restaure parametre presentation
             state = My.Component.PreTest.FinalTasks(Resources)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OkToStart Then
-                FinTrace(Me.GetType().ToString(), "PreTest")
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return state
             End If
 
         Catch ex As WindowsApplicationException
 
-            FinTrace(Me.GetType().ToString(), "PreTest")
+            Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
             Throw
 
         Catch ex As Exception
@@ -306,11 +306,11 @@ Friend Class AU2x6603
                 + Me.GetType().ToString(), ex)
             newEx.ErrorNumber = enuExceptionNumber.AU2x6603_PreTest_Error
             Trace.TraceError("Error : " + newEx.ToString())
-            FinTrace(Me.GetType().ToString(), "PreTest")
+            Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
             Throw newEx
         End Try
 
-        FinTrace(Me.GetType().ToString(), "PreTest")
+        Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
         Return MyBase.PreTest()
 
     End Function
@@ -322,27 +322,27 @@ Friend Class AU2x6603
     ''' Cette fonction devra retourner un résultat sous forme de double compris entre
     ''' 0 et 1. (Ex. 0.727 ou 4/5 correspond à un résultat partiellement correct avec
     ''' une réussite de 4/5).</summary>
-    Public Overrides Function Test(ByRef result As AssignedUnit.Result) As Base.AssignedUnit.ReadyState
+    Public Overrides Function Test(ByRef result As Interfaces.AssignedUnit.Result) As Base.AssignedUnit.ReadyState
         Dim MyDialogBox As New DialogBox
 
-        DebutTrace(Me.GetType().ToString(), "Test")
-        result = New AssignedUnit.Result()
+        Tools.Tracehelp.DebutTrace(Me.GetType().ToString(), "Test")
+        result = New Interfaces.AssignedUnit.Result()
 
         Try
             'ActivationCD
             If Not MyDialogBox.IsWindowOpened("NUIDialog", CType(Resources, V1.ResourceManager).GetStringValue("Var_Caption_CDROM")) Then
                 result.Score = 0
                 result.Message = CType(Resources, V1.ResourceManager).GetStringValue("Html_Response_A")
-                FinTrace(Me.GetType().ToString(), "Test", "Html_Response_A")
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.OkToStart)
+                Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_A")
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'Options du CD-ROM
             If Not MyDialogBox.IsWindowOpened("NUIDialog", CType(Resources, V1.ResourceManager).GetStringValue("Var_Caption_Options_CDROM")) Then
                 result.Score = 0
                 result.Message = CType(Resources, V1.ResourceManager).GetStringValue("Html_Response_B")
-                FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.OkToStart)
+                Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             result.Score = 100
@@ -350,7 +350,7 @@ Friend Class AU2x6603
 
         Catch ex As WindowsApplicationException
 
-            FinTrace(Me.GetType().ToString(), "Test")
+            Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Test")
             Throw
 
         Catch ex As Exception
@@ -359,7 +359,7 @@ Friend Class AU2x6603
                 + Me.GetType().ToString(), ex)
             newEx.ErrorNumber = enuExceptionNumber.AU2x6603_Test_Error
             Trace.TraceError("Error : " + newEx.ToString())
-            FinTrace(Me.GetType().ToString(), "Test")
+            Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Test")
             Throw newEx
 
         Finally
@@ -367,8 +367,8 @@ Friend Class AU2x6603
 
         End Try
 
-        FinTrace(Me.GetType().ToString(), "Test", "Ok")
-        Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.OkToStart)
+        Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
+        Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -386,7 +386,7 @@ Friend Class AU2x6603
     Public Overrides Function TestComplete() As Base.AssignedUnit.ReadyState
         Dim mydialogBox As New DialogBox
 
-        DebutTrace(Me.GetType.ToString, "TestComplete")
+        Tools.Tracehelp.DebutTrace(Me.GetType.ToString, "TestComplete")
 
         Try
 
@@ -396,14 +396,14 @@ Friend Class AU2x6603
             mydialogBox.CloseAllPowerPointWindows(My.Component.ApplicationManager.getProcess.MainWindowHandle)
 
             Dim state = My.Component.TestComplete.CommonTasks(Resources)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OkToStart Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' teste l'etat de la forme avant de passer à la fermeture 
                 ' de tous les fichiers du repertoire template
-                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Reinit Then
+                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim stateCloseAllFiles = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If stateCloseAllFiles.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OkToStart Then
-                        FinTrace(Me.GetType.ToString, "TestComplete")
+                    If stateCloseAllFiles.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return stateCloseAllFiles
                     End If
                 End If
@@ -411,7 +411,7 @@ Friend Class AU2x6603
                 'Restaure les param utilisateur
                 My.Component.TestComplete.RestoreParamApplication(Me.userParameters)
 
-                FinTrace(Me.GetType.ToString, "TestComplete")
+                Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return state
             End If
 
@@ -423,8 +423,8 @@ Friend Class AU2x6603
 
             'ferme les autres fichiers
             state = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OkToStart Then
-                FinTrace(Me.GetType.ToString, "TestComplete")
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return state
             End If
 
@@ -433,8 +433,8 @@ Friend Class AU2x6603
 
             'ferme les fichiers de Template ajoutés ou présents
             state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OkToStart Then
-                FinTrace(Me.GetType.ToString, "TestComplete")
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return state
             End If
 
@@ -443,14 +443,14 @@ Friend Class AU2x6603
 
             'effectue des taches communes de fin
             state = My.Component.TestComplete.FinalTasks(Resources, Paths)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OkToStart Then
-                FinTrace(Me.GetType.ToString, "TestComplete")
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return state
             End If
 
         Catch ex As WindowsApplicationException
 
-            FinTrace(Me.GetType.ToString, "TestComplete")
+            Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw
 
         Catch ex As Exception
@@ -459,7 +459,7 @@ Friend Class AU2x6603
                 + Me.GetType().ToString(), ex)
             newEx.ErrorNumber = enuExceptionNumber.AU2x6603_TestComplete_Error
             Trace.TraceError("Error : " + newEx.ToString())
-            FinTrace(Me.GetType.ToString, "TestComplete")
+            Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw newEx
 
         Finally
@@ -468,7 +468,7 @@ Friend Class AU2x6603
 
         End Try
 
-        FinTrace(Me.GetType.ToString, "TestComplete")
+        Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete()
 
     End Function
@@ -476,7 +476,7 @@ Friend Class AU2x6603
     Private Function IsPowerPointOpened() As AssignedUnit.ReadyState
         Dim MyDialogBox As New DialogBox
 
-        DebutTrace(Me.GetType.ToString, "IsPowerPointOpened")
+        Tools.Tracehelp.DebutTrace(Me.GetType.ToString, "IsPowerPointOpened")
         Dim message As MessageBoxContent
         Try
 
@@ -493,32 +493,32 @@ Friend Class AU2x6603
 
                 If My.Component.ApplicationManager.Application Is Nothing Then
                     Trace.TraceInformation("Retour : is Nothing")
-                    FinTrace(Me.GetType.ToString(), "IsPowerPointOpened", "ShowDialogAndStartAgain")
+                    Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "IsPowerPointOpened", "ShowDialogAndStartAgain")
                     Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, message)
                 End If
 
                 If My.Component.ApplicationManager.getProcess.HasExited Then
                     Trace.TraceInformation("Retour : HasExited")
-                    FinTrace(Me.GetType.ToString(), "IsPowerPointOpened", "ShowDialogAndStartAgain")
+                    Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "IsPowerPointOpened", "ShowDialogAndStartAgain")
                     Return New Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, message)
                 End If
 
                 'si powerpoint n est pas visible, mais cela arrive parfois
                 If Not (MyDialogBox.IsVisibleWindow(My.Component.ApplicationManager.getProcess.MainWindowHandle)) Then
                     Trace.TraceInformation("Retour : NotVisible")
-                    FinTrace(Me.GetType.ToString(), "IsPowerPointOpened", "ShowDialogAndStartAgain")
+                    Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "IsPowerPointOpened", "ShowDialogAndStartAgain")
                     Return New Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, message)
                 End If
 
-                FinTrace(Me.GetType.ToString(), "IsPowerPointOpened", "Ok")
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.OkToStart)
+                Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "IsPowerPointOpened", "Ok")
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             Catch ex As Exception
                 Dim newEx As New WindowsApplicationException("Une erreur est survenue lors de la fonction IsPowerPointOpened", ex)
                 newEx.ErrorNumber = enuExceptionNumber.AU2x6603_IsPowerPointOpened_Error
                 Trace.TraceError("Error : " + newEx.ToString())
 
-                FinTrace(Me.GetType.ToString(), "IsPowerPointOpened")
+                Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "IsPowerPointOpened")
                 Throw newEx
 
             End Try

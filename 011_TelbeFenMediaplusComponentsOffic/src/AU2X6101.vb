@@ -57,14 +57,14 @@ Friend Class AU2x6101
             CurrentRsRetuFct = My.Component.PreInit.isApplicationInstalled(Resources)
             ' Each step must return OK before the next runs. On any other state, the trace is
             ' closed and that state goes back to the caller unchanged.
-            If CurrentRsRetuFct.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If CurrentRsRetuFct.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Fermeture de la pile des appels.
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return CurrentRsRetuFct
             End If
             'Verification de l'état de l'application
             CurrentRsRetuFct = My.Component.PreInit.IsApplicationStarted(Resources)
-            If CurrentRsRetuFct.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If CurrentRsRetuFct.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Fermeture de la pile des appels.
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return CurrentRsRetuFct
@@ -80,7 +80,7 @@ Friend Class AU2x6101
 
             'Fin des traitements.    
             CurrentRsRetuFct = My.Component.PreInit.FinalTasks(Resources)
-            If CurrentRsRetuFct.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If CurrentRsRetuFct.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Fermeture de la pile des appels.
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return CurrentRsRetuFct
@@ -124,7 +124,7 @@ Friend Class AU2x6101
 
             'Traitement commun 
             CurrentRsltFunct = My.Component.Init.CommonTasks(Resources, Paths)
-            If CurrentRsltFunct.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If CurrentRsltFunct.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "Init")
                 Return CurrentRsltFunct
             End If
@@ -172,7 +172,7 @@ Friend Class AU2x6101
         Try
 
             RsltForIniFct = My.Component.InitComplete.FinalTasks(Resources, Paths)
-            If RsltForIniFct.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If RsltForIniFct.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "InitComplete")
                 Return RsltForIniFct
             End If
@@ -211,7 +211,7 @@ Friend Class AU2x6101
         Try
 
             RsltFobjex = My.Component.PreTest.CommonTasks(Resources)
-            If RsltFobjex.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If RsltFobjex.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Fermeture de la pile des appels.
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return RsltFobjex
@@ -221,7 +221,7 @@ Friend Class AU2x6101
             ApplicationManager.Activate(False)
 
             RsltFobjex = My.Component.PreTest.FinalTasks(Resources)
-            If RsltFobjex.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If RsltFobjex.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Fermeture de la pile des appels.
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return RsltFobjex
@@ -277,7 +277,7 @@ Friend Class AU2x6101
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
                 ' Every scored outcome returns OK, and pass or fail is carried only by
                 ' result.Score.
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Presentations is 1-based. The loop never exits early, and each flag stays True
@@ -309,14 +309,14 @@ Friend Class AU2x6101
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_A")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             If boolPath = False Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             If boolActiveDoc = False Then
@@ -328,7 +328,7 @@ Friend Class AU2x6101
                 result.Message = Resources.GetStringValue("Html_Response_C")
 
                 'Execution reussis.
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
 
@@ -337,7 +337,7 @@ Friend Class AU2x6101
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_D")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'resultat avec les 2 tags est bon
@@ -364,7 +364,7 @@ Friend Class AU2x6101
 
         'Fermeture de la pile des appels.
         Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Ok")
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -386,10 +386,10 @@ Friend Class AU2x6101
             ' Only a KO state triggers closing the files in the working and template folders.
             ' If that closing fails, its state is returned and the user parameters are not
             ' restored.
-            If RsltForPreTFct.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
-                If RsltForPreTFct.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.KO Then
+            If RsltForPreTFct.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If RsltForPreTFct.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     RsltForCloseFct = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If RsltForCloseFct.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+                    If RsltForCloseFct.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         'Fermeture de la pile des appels
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return RsltForCloseFct
@@ -409,7 +409,7 @@ Friend Class AU2x6101
 
             'Traitements finaux
             RsltForPreTFct = My.Component.TestComplete.FinalTasks(Resources, Paths)
-            If RsltForPreTFct.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If RsltForPreTFct.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Fermeture de la pile des appels.
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return RsltForPreTFct

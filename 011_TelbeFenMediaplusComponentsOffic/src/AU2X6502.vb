@@ -68,10 +68,10 @@ Friend Class AU2x6502 : Inherits AssignedUnitModel
     Private userParameters As Tools.UserParameters
 
     Private shapeCount As Integer
-    Private customLayout As PowerPoint.CustomLayout = Nothing
+    Private customLayout As Microsoft.Office.Interop.PowerPoint.CustomLayout = Nothing
     Private layout1TagCount As Integer
     Private layout2TagCount As Integer
-    Private presentation As PowerPoint.Presentation = Nothing
+    Private presentation As Microsoft.Office.Interop.PowerPoint.Presentation = Nothing
 
 
 #Region "  UA methods - Ready-made code "
@@ -168,7 +168,7 @@ Friend Class AU2x6502 : Inherits AssignedUnitModel
 
             ' The window is maximised only when Open returned a presentation.
             If Not presentation Is Nothing Then
-                My.Component.ApplicationManager.Application.ActiveWindow.WindowState = PowerPoint.PpWindowState.ppWindowMaximized
+                My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Microsoft.Office.Interop.PowerPoint.PpWindowState.ppWindowMaximized
             End If
 
 
@@ -214,7 +214,7 @@ Friend Class AU2x6502 : Inherits AssignedUnitModel
             For i = 1 To presentation.Slides.Count
                 My.Component.InitComplete.TagShapes(presentation, i, False)
             Next
-            My.Component.InitComplete.ActiveSlide(PowerPoint.PpViewType.ppViewNormal, 1, True)
+            My.Component.InitComplete.ActiveSlide(Microsoft.Office.Interop.PowerPoint.PpViewType.ppViewNormal, 1, True)
 
             ' These counts are captured after every slide shape has been tagged. PreTest
             ' compares against them, so they must be taken from the same state that FileSave
@@ -353,7 +353,7 @@ Friend Class AU2x6502 : Inherits AssignedUnitModel
 
     Public Overrides Function Test(ByRef result As Client.Plugin.Interfaces.AssignedUnit.Result) As Client.Plugin.Base.AssignedUnit.ReadyState
 
-        Dim customLayouts As PowerPoint.CustomLayouts = Nothing
+        Dim customLayouts As Microsoft.Office.Interop.PowerPoint.CustomLayouts = Nothing
         Dim areaNotOk As Boolean = False
         Tracehelp.DebutTrace(Me.GetType.ToString, "Test")
         ' Result is assigned before the Try, so the ByRef argument already holds a fresh
@@ -434,7 +434,7 @@ Friend Class AU2x6502 : Inherits AssignedUnitModel
                 ' On a UserException the Jalralor folders are closed first, and only
                 ' application settings are restored. Presentation settings and the working
                 ' file steps below are skipped on this path.
-                If stateReady.ReadyState = AssignedUnit.ReadyState.EnuReadyState.UserException Then
+                If stateReady.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim ready As Client.Plugin.Base.AssignedUnit.ReadyState
 
                     ready = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
@@ -509,7 +509,7 @@ Friend Class AU2x6502 : Inherits AssignedUnitModel
 
 #Region "Fonctions spécifiques "
 
-    Private Function AreaNOK(ByVal customLayouts As PowerPoint.CustomLayouts, ByVal customLayoutIndex As Integer, ByVal tag As String) As Boolean
+    Private Function AreaNOK(ByVal customLayouts As Microsoft.Office.Interop.PowerPoint.CustomLayouts, ByVal customLayoutIndex As Integer, ByVal tag As String) As Boolean
         Tracehelp.DebutTrace(Me.GetType.ToString, "AreaNOK")
 
         Try
@@ -543,7 +543,7 @@ Friend Class AU2x6502 : Inherits AssignedUnitModel
 
     End Function
 
-    Private Function TextBox(ByVal presentation As PowerPoint.Presentation) As Boolean
+    Private Function TextBox(ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation) As Boolean
         Dim tags As New Tag
         Tracehelp.DebutTrace(Me.GetType.ToString, "TextBox")
 

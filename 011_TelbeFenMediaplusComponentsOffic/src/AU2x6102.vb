@@ -50,12 +50,12 @@ Friend Class AU2x6102
         Dim appException As WindowsApplicationException
         Try
             state = My.Component.PreInit.isApplicationInstalled(Resources)
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return state
             End If
             state = My.Component.PreInit.IsDialogBoxClosed(Resources)
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return state
             End If
@@ -64,7 +64,7 @@ Friend Class AU2x6102
             ' TestComplete restores them on each path that returns normally.
             userParameters = My.Component.PreInit.SaveParamApplication(Resources)
             state = My.Component.PreInit.FinalTasks(Resources)
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return state
             End If
@@ -88,7 +88,7 @@ Friend Class AU2x6102
         Dim folderInfos As FolderInfos
         Try
             Dim state As ReadyState = My.Component.Init.CommonTasks(Resources, Paths)
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Init")
                 Return state
             End If
@@ -143,7 +143,7 @@ Friend Class AU2x6102
             ' learner starts from.
             My.Component.ApplicationManager.Application.CommandBars.ExecuteMso("FileSave")
             Dim state As ReadyState = My.Component.InitComplete.FinalTasks(Resources, Paths)
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return state
             End If
@@ -166,28 +166,28 @@ Friend Class AU2x6102
         Tracehelp.DebutTrace(Me.GetType().ToString(), "PreTest")
         Try
             Dim state As ReadyState = My.Component.PreTest.CommonTasks(Resources)
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return state
             End If
             My.Component.ApplicationManager.Activate(False)
             state = My.Component.PreTest.GetPresentation(Resources, Paths, presentation, Resources.GetStringValue("File_DestinationName_1"))
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return state
             End If
             state = My.Component.PreTest.IsPresentationActive(Resources, presentation)
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return state
             End If
             state = My.Component.PreTest.TagOk(Resources, presentation)
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return state
             End If
             state = My.Component.PreTest.FinalTasks(Resources)
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return state
             End If
@@ -221,12 +221,12 @@ Friend Class AU2x6102
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
             If presentation.Windows(1).ViewType <> PpViewType.ppViewNormal Then
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
             ' The learner is now in plain normal view. An unpressed notes toggle means the task
             ' was not done.
@@ -234,7 +234,7 @@ Friend Class AU2x6102
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_A")
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_A")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
             ' Reached only with no slide show, normal view, no outline pane and the notes pane
             ' shown.
@@ -252,19 +252,19 @@ Friend Class AU2x6102
             Throw appException
         End Try
         Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
-        Return New ReadyState(ReadyState.EnuReadyState.Ready)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As ReadyState
         Tracehelp.DebutTrace(Me.GetType().ToString(), "TestComplete")
         Try
             Dim state As ReadyState = My.Component.TestComplete.CommonTasks(Resources)
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' Only NotReady closes the files in the course folders first. Every non-ready
                 ' state still restores the learner's application settings before returning.
-                If state.ReadyState = ReadyState.EnuReadyState.NotReady Then
+                If state.ReadyState = ReadyState.EnuReadyState.Ko Then
                     Dim closeState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If closeState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+                    If closeState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return closeState
                     End If
@@ -278,19 +278,19 @@ Friend Class AU2x6102
             My.Component.TestComplete.RestoreParamPresentation(userParameters)
             My.Component.TestComplete.CloseWorkingFile(Resources, 1)
             state = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return state
             End If
             My.Component.TestComplete.RestoreParamApplication(userParameters)
             state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return state
             End If
             My.Component.TestComplete.QuitAppForHiddenPresentation()
             state = My.Component.TestComplete.FinalTasks(Resources, Paths)
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return state
             End If

@@ -71,15 +71,15 @@ Friend Class AU2x6103
             returnState = My.Component.PreInit.isApplicationInstalled(Resources)
             ' Every early return closes the trace first, so each DebutTrace stays paired with a
             ' FinTrace.
-            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyToContinue Then Tracehelp.FinTrace(Me.GetType.ToString, "PreInit") : Return returnState
+            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Tracehelp.FinTrace(Me.GetType.ToString, "PreInit") : Return returnState
             returnState = My.Component.PreInit.IsDialogBoxClosed(Resources)
-            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyToContinue Then Tracehelp.FinTrace(Me.GetType.ToString, "PreInit") : Return returnState
+            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Tracehelp.FinTrace(Me.GetType.ToString, "PreInit") : Return returnState
             My.Component.PreInit.CommonTasks(Resources.ApplicationProcessName, Resources, Paths, Nothing)
             ' The learner's application settings are captured here, before Init opens or changes
             ' anything. TestComplete restores from this object on both of its exit paths.
             userParameters = My.Component.PreInit.SaveParamApplication(Resources)
             returnState = My.Component.PreInit.FinalTasks(Resources)
-            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyToContinue Then Tracehelp.FinTrace(Me.GetType.ToString, "PreInit") : Return returnState
+            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Tracehelp.FinTrace(Me.GetType.ToString, "PreInit") : Return returnState
         Catch ex As WindowsApplicationException
 
             Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
@@ -103,7 +103,7 @@ Friend Class AU2x6103
         Try
             Dim returnState As AssignedUnit.ReadyState
             returnState = My.Component.Init.CommonTasks(Resources, Paths)
-            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyToContinue Then Tracehelp.FinTrace(Me.GetType.ToString, "Init") : Return returnState
+            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Tracehelp.FinTrace(Me.GetType.ToString, "Init") : Return returnState
             fslFolderInfos = New Client.Plugin.Base.Component.FolderInfos
             fslFolderInfos.SourceFolder = Paths.SourceFilePath
             fslFolderInfos.DestinationFolder = Paths(Resources)
@@ -155,7 +155,7 @@ Friend Class AU2x6103
             ' The save comes after the view change, so the saved deck is in normal view.
             My.Component.ApplicationManager.Application.CommandBars.ExecuteMso("FileSave")
             returnState = My.Component.InitComplete.FinalTasks(Resources, Paths)
-            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyToContinue Then Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete") : Return returnState
+            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete") : Return returnState
 
         Catch ex As WindowsApplicationException
 
@@ -178,7 +178,7 @@ Friend Class AU2x6103
         Try
 #Region " Initialisation  "
             returnState = My.Component.PreTest.CommonTasks(Resources)
-            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyToContinue Then Tracehelp.FinTrace(Me.GetType.ToString, "PreTest") : Return returnState
+            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Tracehelp.FinTrace(Me.GetType.ToString, "PreTest") : Return returnState
 
 #End Region
 #Region " Tests  "
@@ -186,19 +186,19 @@ Friend Class AU2x6103
             ' The checks run in order and each one returns early unless it yields ReadyToContinue.
             ' A later check only runs after the earlier ones have passed.
             returnState = My.Component.PreTest.GetPresentation(Resources, Paths, presentation, resources.GetStringValue("File_DestinationName_1"))
-            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyToContinue Then Tracehelp.FinTrace(Me.GetType.ToString, "PreTest") : Return returnState
+            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Tracehelp.FinTrace(Me.GetType.ToString, "PreTest") : Return returnState
             returnState = My.Component.PreTest.IsPresentationActive(Resources, presentation)
-            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyToContinue Then Tracehelp.FinTrace(Me.GetType.ToString, "PreTest") : Return returnState
+            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Tracehelp.FinTrace(Me.GetType.ToString, "PreTest") : Return returnState
             returnState = My.Component.PreTest.TagOk(Resources, presentation)
-            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyToContinue Then Tracehelp.FinTrace(Me.GetType.ToString, "PreTest") : Return returnState
+            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Tracehelp.FinTrace(Me.GetType.ToString, "PreTest") : Return returnState
             returnState = My.Component.PreTest.SlidesOk(Resources, presentation, 3)
-            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyToContinue Then Tracehelp.FinTrace(Me.GetType.ToString, "PreTest") : Return returnState
+            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Tracehelp.FinTrace(Me.GetType.ToString, "PreTest") : Return returnState
 
 
 #End Region
 #Region " Final tasks  "
             returnState = My.Component.PreTest.FinalTasks(Resources)
-            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyToContinue Then Tracehelp.FinTrace(Me.GetType.ToString, "PreTest") : Return returnState
+            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Tracehelp.FinTrace(Me.GetType.ToString, "PreTest") : Return returnState
 
         Catch ex As WindowsApplicationException
 
@@ -232,7 +232,7 @@ Friend Class AU2x6103
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
                 ' A wrong answer is a score of 0, not an error. The phase still returns
                 ' ReadyToContinue so TestComplete can run and restore the learner's settings.
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyToContinue)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             result.Score = 100
             result.Message = Resources.HtmlWellDone
@@ -249,7 +249,7 @@ Friend Class AU2x6103
             Throw newException
         End Try
         Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyToContinue)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
     Public Overrides Function TestComplete() As AssignedUnit.ReadyState
         Tracehelp.DebutTrace(Me.GetType.ToString, "TestComplete")
@@ -263,11 +263,11 @@ Friend Class AU2x6103
             ' ReadyAndCloseFiles, the files in the working and template folders are closed first.
             ' On every such path the application settings are restored and the original state is
             ' returned. The presentation settings are not restored on this path.
-            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyToContinue Then
-                If returnState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.ReadyAndCloseFiles Then
+            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If returnState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim returnStateCloseFiles As AssignedUnit.ReadyState
                     returnStateCloseFiles = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If returnStateCloseFiles.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyToContinue Then Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete") : Return returnStateCloseFiles
+                    If returnStateCloseFiles.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete") : Return returnStateCloseFiles
                 End If
                 ' Restauration des paramètres utilisateur
                 My.Component.TestComplete.RestoreParamApplication(userParameters)
@@ -281,7 +281,7 @@ Friend Class AU2x6103
 #Region " Close windows  "
             My.Component.TestComplete.CloseWorkingFile(Resources, 1)
             returnState = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyToContinue Then Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete") : Return returnState
+            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete") : Return returnState
 #End Region
 
 #Region " Restore parameters "
@@ -290,7 +290,7 @@ Friend Class AU2x6103
 #End Region
 #Region " Close files  "
             returnState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyToContinue Then
+            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete") : Return returnState
             End If
 #End Region
@@ -301,7 +301,7 @@ Friend Class AU2x6103
 #End Region
 #Region " Final tasks  "
             returnState = My.Component.TestComplete.FinalTasks(Resources, Paths)
-            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyToContinue Then Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete") : Return returnState
+            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete") : Return returnState
 #End Region
         Catch ex As WindowsApplicationException
 

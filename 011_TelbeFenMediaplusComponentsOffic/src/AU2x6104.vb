@@ -63,12 +63,12 @@ Friend Class AU2x6104
         Dim rdyReady As ReadyState
         Try
             rdyReady = My.Component.PreInit.isApplicationInstalled(Me.Resources)
-            If rdyReady.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If rdyReady.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return rdyReady
             End If
             rdyReady = My.Component.PreInit.IsDialogBoxClosed(Me.Resources)
-            If rdyReady.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If rdyReady.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return rdyReady
             End If
@@ -78,7 +78,7 @@ Friend Class AU2x6104
             ' above, it stays Nothing.
             Me.userParameters = My.Component.PreInit.SaveParamApplication(Me.Resources)
             rdyReady = My.Component.PreInit.FinalTasks(Me.Resources)
-            If rdyReady.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If rdyReady.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return rdyReady
             End If
@@ -108,7 +108,7 @@ Friend Class AU2x6104
         Try
             Dim rdyReady As Client.Plugin.Base.AssignedUnit.ReadyState
             rdyReady = My.Component.Init.CommonTasks(Me.Resources, Me.Paths)
-            If rdyReady.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If rdyReady.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "Init")
                 Return rdyReady
             End If
@@ -176,7 +176,7 @@ Friend Class AU2x6104
 
             Dim rdyReady As Client.Plugin.Base.AssignedUnit.ReadyState
             rdyReady = My.Component.InitComplete.FinalTasks(Me.Resources, Me.Paths)
-            If rdyReady.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If rdyReady.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return rdyReady
             End If
@@ -202,7 +202,7 @@ Friend Class AU2x6104
         Try
             Dim rdyReady As ReadyState
             rdyReady = My.Component.PreTest.CommonTasks(Me.Resources)
-            If rdyReady.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If rdyReady.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rdyReady
             End If
@@ -211,27 +211,27 @@ Friend Class AU2x6104
             ' and SlidesOk are therefore only reached once the presentation has been found and
             ' is active.
             rdyReady = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, presentation, Me.Resources.GetStringValue("File_DestinationName_1"))
-            If rdyReady.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If rdyReady.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rdyReady
             End If
             rdyReady = My.Component.PreTest.IsPresentationActive(Me.Resources, presentation)
-            If rdyReady.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If rdyReady.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rdyReady
             End If
             rdyReady = My.Component.PreTest.TagOk(Me.Resources, presentation)
-            If rdyReady.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If rdyReady.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rdyReady
             End If
             rdyReady = My.Component.PreTest.SlidesOk(Me.Resources, presentation, 3)
-            If rdyReady.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If rdyReady.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rdyReady
             End If
             rdyReady = My.Component.PreTest.FinalTasks(Me.Resources)
-            If rdyReady.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If rdyReady.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rdyReady
             End If
@@ -274,17 +274,17 @@ Friend Class AU2x6104
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
                 ' A wrong answer still returns Ready: the unit ran correctly, and the
                 ' learner's error is carried by Score and Message.
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             ElseIf presentation.Windows.Item(1).ViewType <> PpViewType.ppViewNormal Then
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_B")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             ElseIf presentation.Windows.Item(1).View.Zoom <> 50 Then
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_A")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             Else
                 result.Score = 100
                 result.Message = Resources.HtmlWellDone
@@ -301,7 +301,7 @@ Friend Class AU2x6104
             Throw AppEx
         End Try
         Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New ReadyState(ReadyState.EnuReadyState.Ready)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -311,13 +311,13 @@ Friend Class AU2x6104
         Try
             Dim rdyReady As ReadyState
             rdyReady = My.Component.TestComplete.CommonTasks(Me.Resources)
-            If rdyReady.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If rdyReady.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' Only a NotReady state triggers closing every file in the working and
                 ' template folders. Any other non-Ready state skips that step. Both paths
                 ' still restore the application parameters before returning.
-                If rdyReady.ReadyState = ReadyState.EnuReadyState.NotReady Then
+                If rdyReady.ReadyState = ReadyState.EnuReadyState.Ko Then
                     Dim rdyReadyReturn As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)
-                    If rdyReadyReturn.ReadyState <> ReadyState.EnuReadyState.Ready Then
+                    If rdyReadyReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return rdyReadyReturn
                     End If
@@ -332,19 +332,19 @@ Friend Class AU2x6104
 
             My.Component.TestComplete.CloseWorkingFile(Me.Resources, 1)
             rdyReady = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If rdyReady.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If rdyReady.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return rdyReady
             End If
             My.Component.TestComplete.RestoreParamApplication(userParameters)
             rdyReady = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)
-            If rdyReady.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If rdyReady.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return rdyReady
             End If
             My.Component.TestComplete.QuitAppForHiddenPresentation()
             rdyReady = My.Component.TestComplete.FinalTasks(Me.Resources, Paths)
-            If rdyReady.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If rdyReady.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return rdyReady
             End If

@@ -314,7 +314,7 @@ Friend Class AU2x6106
                     ' ArgumentOutOfRangeException. The catch below treats that as an untagged, new
                     ' slide and falls through to the full score. Any other exception reaches the
                     ' outer handler and becomes AU2x6106_Test_Error.
-                    If Me.presentation.Slides(4).Tags("Identite").Substring(0, 3) = "JALRALOR" Then
+                    If Me.presentation.Slides(4).Tags("Identite").Substring(0, 8) = "JALRALOR" Then
                         result.Score = 0
                         result.Message = Me.Resources.GetStringValue("Html_Response_B")
                         Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
@@ -369,7 +369,7 @@ Friend Class AU2x6106
                     ' Only a stop in progress closes the files in the working and template
                     ' folders. Any other non-Ok state leaves the files as they are but still
                     ' restores the application settings.
-                    If rs.ReadyState = ReadyState.EnuReadyState.ArretEnCours Then
+                    If rs.ReadyState = ReadyState.EnuReadyState.Ko Then
                         Dim readyStateCloseFiles As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                         ' If closing fails during a stop, the method returns before
                         ' RestoreParamApplication runs.

@@ -67,14 +67,14 @@ Friend Class AU2x6107
             pioResult = My.Component.PreInit.isApplicationInstalled(Resources)
             ' Returns before CommonTasks, so nothing is closed and no settings are saved when
             ' PowerPoint is not ready.
-            If pioResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If pioResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return pioResult
             End If
 
             ' fermer Powerpoint si une boite de dialogue est ouverte
             pioResult = My.Component.PreInit.IsDialogBoxClosed(Resources)
-            If pioResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If pioResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return pioResult
             End If
@@ -98,7 +98,7 @@ Friend Class AU2x6107
             ' mettre à jour la zone de détail ici si besoin par la suite 
             ' --------------------------------------------------------------
             pioResult = My.Component.PreInit.FinalTasks(Resources)
-            If pioResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If pioResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return pioResult
             End If
@@ -152,7 +152,7 @@ Friend Class AU2x6107
 
             pioResult = My.Component.Init.CommonTasks(Resources, Paths)
             ' A non-Ready result returns before any file is copied or opened.
-            If pioResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If pioResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "Init")
                 Return pioResult
             End If
@@ -163,7 +163,7 @@ Friend Class AU2x6107
 
             pioFolderInfos = New Client.Plugin.Base.Component.FolderInfos()
             pioFolderInfos.SourceFolder = Paths.SourceFilePath
-            pioFolderInfos.DestinationFolder = Paths.WorkFolder(Resources)
+            pioFolderInfos.DestinationFolder = Paths.WorkingFolder(Resources)
 
             ' The destination name key is read again for Open below and in
             ' PreTest.GetPresentation. A changed key must stay consistent across all three.
@@ -254,7 +254,7 @@ Friend Class AU2x6107
             ' Mettre à jour la zone de détail ici si besoin par la suite 
             ' --------------------------------------------------------------
             Dim pioResult = My.Component.InitComplete.FinalTasks(Resources, Paths)
-            If pioResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If pioResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return pioResult
             End If
@@ -292,7 +292,7 @@ Friend Class AU2x6107
             ' ---------------------------------------------------------------------------
 
             pioResult = My.Component.PreTest.CommonTasks(Resources)
-            If pioResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If pioResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return pioResult
             End If
@@ -311,7 +311,7 @@ Friend Class AU2x6107
             pioResult = My.Component.PreTest.GetPresentation(Resources, Paths, presentation, Resources.GetStringValue("File_DestinationName_1"))
             ' After this call, the presentation field is passed to the active and tag checks.
             ' Those checks must see the file this call selected.
-            If pioResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If pioResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return pioResult
             End If
@@ -322,7 +322,7 @@ Friend Class AU2x6107
             ' --------------------------------------------------------------
 
             pioResult = My.Component.PreTest.IsPresentationActive(Resources, presentation)
-            If pioResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If pioResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return pioResult
             End If
@@ -333,7 +333,7 @@ Friend Class AU2x6107
             ' -------------------------------------------------------------
 
             pioResult = My.Component.PreTest.TagOk(Resources, presentation)
-            If pioResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If pioResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return pioResult
             End If
@@ -344,7 +344,7 @@ Friend Class AU2x6107
             ' -------------------------------------------------------------
 
             pioResult = My.Component.PreTest.FinalTasks(Resources)
-            If pioResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If pioResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return pioResult
             End If
@@ -392,7 +392,7 @@ Friend Class AU2x6107
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_C")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' ----------------------------------------------------------------
@@ -403,7 +403,7 @@ Friend Class AU2x6107
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_C")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' ----------------------------------------------------------------
@@ -414,7 +414,7 @@ Friend Class AU2x6107
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_D")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' ----------------------------------------------------------------
@@ -425,7 +425,7 @@ Friend Class AU2x6107
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_A")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' ----------------------------------------------------------------
@@ -436,7 +436,7 @@ Friend Class AU2x6107
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Reached only with exactly 3 slides, a CountTag of at least 3, and no slide found for
@@ -465,7 +465,7 @@ Friend Class AU2x6107
 FinBien:
 
         Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -492,13 +492,13 @@ FinBien:
 
             'on ferme tous les documents.
 
-            If (pioResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (pioResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 
-                ' On Break, files in the Jalralor folders are closed first. The code then falls
+                ' On Ko, files in the Jalralor folders are closed first. The code then falls
                 ' through to restore the application settings and return the CommonTasks result.
                 ' On any non-Ready result, the presentation settings are not restored and the
                 ' working file is not closed.
-                If (pioResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Break) Then
+                If (pioResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko) Then
 
                     ' --------------------------------------------------------------
                     ' TestComplete (CloseAllFilesInJALRALORFolder)
@@ -507,8 +507,8 @@ FinBien:
                     ' --------------------------------------------------------------
 
                     Dim pioCloseResult As Client.Plugin.Base.AssignedUnit.ReadyState
-                    pioCloseResult = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkFolder(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If (pioCloseResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+                    pioCloseResult = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
+                    If (pioCloseResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         ' When this close fails, the application settings are not restored and the
@@ -541,7 +541,7 @@ FinBien:
             ' fermer le fichier de travail
             ' ---------------------------------------------------------------
 
-            My.Component.TestComplete.CloseWorkingFile(Resources, enuCloseOption.NoSaveChanges)
+            My.Component.TestComplete.CloseWorkingFile(Resources)
 
             ' ---------------------------------------------------------------
             ' TestComplete (CloseOtherFiles)
@@ -550,7 +550,7 @@ FinBien:
 
             pioResult = My.Component.TestComplete.CloseOtherFiles(Resources)
             ' A non-Ready result here returns before the application settings are restored.
-            If (pioResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (pioResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return pioResult
             End If
@@ -567,9 +567,9 @@ FinBien:
             ' fermer tous les documents situés dans le répertoire Jalralor
             ' --------------------------------------------------------------
 
-            pioResult = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkFolder(Resources), Paths.TemplateFolder(Resources), Resources)
+            pioResult = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
             ' A non-Ready result returns before the hidden-instance quit and final tasks.
-            If (pioResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (pioResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return pioResult
             End If
@@ -586,7 +586,7 @@ FinBien:
             ' --------------------------------------------------------------
 
             pioResult = My.Component.TestComplete.FinalTasks(Resources, Paths)
-            If (pioResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (pioResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return pioResult
             End If

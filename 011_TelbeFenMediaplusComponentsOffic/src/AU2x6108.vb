@@ -76,14 +76,14 @@ Friend Class AU2x6108
             readystate = My.Component.PreInit.isApplicationInstalled(MyBase.Resources)
             ' Each check returns its own non-success state at once, skipping the later checks
             ' and MyBase.PreInit.
-            If readystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadySuccess Then
+            If readystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return readystate
             End If
 
             'tâches spécifiques de l'office
             readystate = My.Component.PreInit.IsDialogBoxClosed(MyBase.Resources)
-            If readystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadySuccess Then
+            If readystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return readystate
             End If
@@ -94,7 +94,7 @@ Friend Class AU2x6108
             ' in TestComplete. Any early return above leaves userParameters Nothing.
             userParameters = My.Component.PreInit.SaveParamApplication(MyBase.Resources)
             readystate = My.Component.PreInit.FinalTasks(Resources)
-            If readystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadySuccess Then
+            If readystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return readystate
             End If
@@ -133,7 +133,7 @@ Friend Class AU2x6108
             'Tâches spécifiques de l'application 
             Readystate = My.Component.Init.CommonTasks(MyBase.Resources, Paths)
             ' A non-success state from CommonTasks stops before any file is copied or opened.
-            If Readystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadySuccess Then
+            If Readystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "Init")
                 Return Readystate
             End If
@@ -163,8 +163,8 @@ Friend Class AU2x6108
 
             My.Component.Init.SaveParamPresentation(userParameters)
 
-            ' The state from FinalTasks is stored, but the method still ends with MyBase.Init.
-            Readystate = My.Component.Init.FinalTasks(MyBase.Resources, Paths, userParameters)
+            ' FinalTasks gives no state back; the method still ends with MyBase.Init.
+            My.Component.Init.FinalTasks(MyBase.Resources, Paths, userParameters)
 
         Catch ex As Common.Exceptions.WindowsApplicationException
             Tracehelp.FinTrace(Me.GetType.ToString, "Init")
@@ -210,7 +210,7 @@ Friend Class AU2x6108
             dateInit = Now()
 
             readystate = My.Component.InitComplete.FinalTasks(Resources, Paths)
-            If readystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadySuccess Then
+            If readystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return readystate
             End If
@@ -241,7 +241,7 @@ Friend Class AU2x6108
             Dim readystate As AssignedUnit.ReadyState
             'tâches spécifiques de l'application
             readystate = My.Component.PreTest.CommonTasks(Resources)
-            If readystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadySuccess Then
+            If readystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readystate
             End If
@@ -252,7 +252,7 @@ Friend Class AU2x6108
             ' Application activation happens before FinalTasks, and a failure there returns
             ' without calling MyBase.PreTest.
             readystate = My.Component.PreTest.FinalTasks(Resources)
-            If readystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadySuccess Then
+            If readystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readystate
             End If
@@ -295,7 +295,7 @@ Friend Class AU2x6108
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
                 ' A missed save still returns ReadySuccess; the result is carried only by
                 ' Score and Message, not by the ready state.
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadySuccess)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             Else
                 ' Full marks are given only when the file time is strictly later than
                 ' dateInit.
@@ -317,7 +317,7 @@ Friend Class AU2x6108
 
         Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
 
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadySuccess)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -338,16 +338,16 @@ Friend Class AU2x6108
             readystate = My.Component.TestComplete.CommonTasks(Resources)
 
             ' Any state other than ReadySuccess skips the normal cleanup path below.
-            If readystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadySuccess Then
+            If readystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' ReadySuccessClose closes the files before restoring application settings. If
                 ' that close fails, it returns without restoring them. Presentation settings
                 ' are not restored on this branch.
-                If readystate.ReadyState = AssignedUnit.ReadyState.EnuReadyState.ReadySuccessClose Then
+                If readystate.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     'l'utilisateur a cliquer sur le oui
                     Dim readystateClose As AssignedUnit.ReadyState
                     readystateClose = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If readystateClose.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadySuccess Then
+                    If readystateClose.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return readystateClose
                     End If
@@ -366,14 +366,14 @@ Friend Class AU2x6108
                 My.Component.TestComplete.CloseWorkingFile(MyBase.Resources, 1)
 
                 readystate = My.Component.TestComplete.CloseOtherFiles(MyBase.Resources)
-                If readystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadySuccess Then
+                If readystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                     Return readystate
                 End If
                 My.Component.TestComplete.RestoreParamApplication(userParameters)
 
                 readystate = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(MyBase.Resources), Paths.TemplateFolder(MyBase.Resources), MyBase.Resources)
-                If readystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadySuccess Then
+                If readystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                     Return readystate
                 End If
@@ -382,7 +382,7 @@ Friend Class AU2x6108
 
                 'Tâches spécifiques de l'application 
                 readystate = My.Component.TestComplete.FinalTasks(MyBase.Resources, Paths)
-                If readystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadySuccess Then
+                If readystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                     Return readystate
                 End If

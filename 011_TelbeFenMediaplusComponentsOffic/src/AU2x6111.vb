@@ -77,14 +77,14 @@ Class AU2x6111
 
             ' verify environment
             state = My.Component.PreInit.isApplicationInstalled(Me.Resources)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return state
             End If
 
             ' check dialog box 
             state = My.Component.PreInit.IsDialogBoxClosed(Me.Resources)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return state
             End If
@@ -101,7 +101,7 @@ Class AU2x6111
             ' Runs after the parameters are saved, so a non-Ready return here still leaves
             ' userParameters set for TestComplete to restore.
             state = My.Component.PreInit.FinalTasks(Me.Resources)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return state
             End If
@@ -144,7 +144,7 @@ Class AU2x6111
 
             ' common tasks
             state = My.Component.Init.CommonTasks(Me.Resources, Me.Paths)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "Init")
                 Return state
             End If
@@ -229,7 +229,7 @@ Class AU2x6111
             My.Component.ApplicationManager.Application.CommandBars.ExecuteMso("FileSave")
 
             state = My.Component.InitComplete.FinalTasks(Me.Resources, Me.Paths)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "InitComplete")
                 Return state
             End If
@@ -263,7 +263,7 @@ Class AU2x6111
 
         Try
             state = My.Component.PreTest.CommonTasks(Me.Resources)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return state
             End If
@@ -273,32 +273,32 @@ Class AU2x6111
 
             ' retrieve current presentation
             state = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, presentation, Me.Resources.GetStringValue("File_DestinationName_1"))
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return state
             End If
 
             state = My.Component.PreTest.IsPresentationActive(Me.Resources, presentation)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return state
             End If
 
             state = My.Component.PreTest.TagOk(Me.Resources, presentation)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return state
             End If
 
             ' check that the presentation still has its 5 slides
             state = Slides111Ok(presentation, 5)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return state
             End If
 
             state = My.Component.PreTest.FinalTasks(Me.Resources)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return state
             End If
@@ -340,14 +340,14 @@ Class AU2x6111
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_A")
                 Tracehelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_A")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             ' test if slides english for page 3 have right language 
             If Not tag.CheckTag(presentation.Slides(3), "JALRALOR4") Then
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_B")
                 Tracehelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             '  test : verify three french pages have right language 
             'set resource result and homework
@@ -361,7 +361,7 @@ Class AU2x6111
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_C")
                 Tracehelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             result.Score = 100
@@ -383,7 +383,7 @@ Class AU2x6111
         End Try
 
         Tracehelp.FinTrace(Me.GetType().ToString, "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -399,17 +399,17 @@ Class AU2x6111
         Try
 
             state = My.Component.TestComplete.CommonTasks(Me.Resources)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On Fatal, files in the working and template folders are closed first. If
                 ' that close fails, its own state is returned and the application settings are
                 ' not restored.
-                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Fatal Then
+                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     ' close all files from jalralor folder : mandatory when Powerpoint or dialog box of key to activate is opened
                     Dim ReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources),
                                                         Me.Paths.TemplateFolder(Me.Resources),
                                                         Me.Resources)
                     ' This state replaces the CommonTasks state in the return.
-                    If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                    If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
                         Return ReadyState
                     End If
@@ -429,7 +429,7 @@ Class AU2x6111
 
             ' close all files not from jalralor folder 
             state = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return state
             End If
@@ -442,7 +442,7 @@ Class AU2x6111
                                                                         Me.Paths.TemplateFolder(Me.Resources),
                                                                         Me.Resources)
 
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return state
             End If
@@ -452,7 +452,7 @@ Class AU2x6111
 
 
             state = My.Component.TestComplete.FinalTasks(Me.Resources, Me.Paths)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return state
             End If
@@ -505,7 +505,7 @@ Class AU2x6111
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, MsgBoxContent)
             Else
                 Tracehelp.FinTrace(Me.GetType().ToString, "Slides111Ok", "Ok")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
         Catch ex As WindowsApplicationException

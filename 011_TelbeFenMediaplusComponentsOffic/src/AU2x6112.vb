@@ -92,7 +92,7 @@ Friend Class AU2x6112 : Inherits AssignedUnitModel
             ' The checks run in order, and the first state that is not Success is returned at
             ' once. The later steps, including saving settings, are then skipped.
             state = My.Component.PreInit.isApplicationInstalled(Me.Resources)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
 
@@ -101,7 +101,7 @@ Friend Class AU2x6112 : Inherits AssignedUnitModel
             End If
 
             state = My.Component.PreInit.IsDialogBoxClosed(Me.Resources)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
 
@@ -114,7 +114,7 @@ Friend Class AU2x6112 : Inherits AssignedUnitModel
             Me.userParameters = My.Component.PreInit.SaveParamApplication(Me.Resources)
 
             state = My.Component.PreInit.FinalTasks(Me.Resources)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
 
@@ -153,7 +153,7 @@ Friend Class AU2x6112 : Inherits AssignedUnitModel
 
             ' Common tasks
             Dim state As AssignedUnit.ReadyState = My.Component.Init.CommonTasks(Me.Resources, Me.Paths)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Init")
 
@@ -246,7 +246,7 @@ Friend Class AU2x6112 : Inherits AssignedUnitModel
             My.Component.ApplicationManager.Application.CommandBars.ExecuteMso("FileSave")
 
             Dim state As AssignedUnit.ReadyState = My.Component.InitComplete.FinalTasks(Me.Resources, Me.Paths)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType().ToString(), "InitComplete")
 
@@ -291,7 +291,7 @@ Friend Class AU2x6112 : Inherits AssignedUnitModel
             'renvoie vers la classe "ComponentTools" les états possibles des actions demandées. 
 
             Dim state As AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks(Me.Resources)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
 
@@ -305,7 +305,7 @@ Friend Class AU2x6112 : Inherits AssignedUnitModel
             ' Selectionner l'objet à traiter.
             ' Si l'application ou le document ne sont pas ouverts alors renvoie une erreur.
             state = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, Me.presentation, CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
 
@@ -314,7 +314,7 @@ Friend Class AU2x6112 : Inherits AssignedUnitModel
 
 
             state = My.Component.PreTest.IsPresentationActive(Me.Resources, presentation)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
 
@@ -323,7 +323,7 @@ Friend Class AU2x6112 : Inherits AssignedUnitModel
 
             ' Commentaire : vérifier que les tags JALRALOR existent
             state = My.Component.PreTest.TagOk(Me.Resources, presentation)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
 
@@ -332,7 +332,7 @@ Friend Class AU2x6112 : Inherits AssignedUnitModel
 
             ' Commentaire : Vérifier la diapositive que le tag doit manipuler.
             state = My.Component.PreTest.SlidesOk(Me.Resources, presentation, 5)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
 
@@ -341,7 +341,7 @@ Friend Class AU2x6112 : Inherits AssignedUnitModel
 
             ' Commentaire : Vérifier que la zone de texte avec le tag JALRALOR2 est présente et activer la zone.
             state = My.Component.PreTest.TagShapeOk(Me.Resources, presentation, 3, "JALRALOR2", shapeState, False)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
 
@@ -350,7 +350,7 @@ Friend Class AU2x6112 : Inherits AssignedUnitModel
 
             ' Vérifier que le nombre de paragraphe présent dans la zone de saisie est le même que celui qui a été copié
             state = My.Component.PreTest.IsNumberparagraphOK(Me.Resources, Me.presentation, 3, shapeState.ShapeIndex, numberParaggraphs)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
 
@@ -360,7 +360,7 @@ Friend Class AU2x6112 : Inherits AssignedUnitModel
 
             ' Common Tasks
             state = My.Component.PreTest.FinalTasks(Me.Resources)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
 
@@ -417,7 +417,7 @@ Friend Class AU2x6112 : Inherits AssignedUnitModel
                 result.Message = CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_A")
 
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_A")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Success)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Vérifier si la première ligne est exactement identique à la ligne d'origine
@@ -428,7 +428,7 @@ Friend Class AU2x6112 : Inherits AssignedUnitModel
                 result.Message = CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_B")
 
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Success)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Verifier que la ligne 1 est la ligne 2
@@ -439,7 +439,7 @@ Friend Class AU2x6112 : Inherits AssignedUnitModel
                 result.Message = CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_C").Replace("#1", textFrame1.TextRange.Lines(2, 1).TrimText().Text)
 
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Success)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' This is reached only when every check above has passed, so a score is only ever
@@ -464,7 +464,7 @@ Friend Class AU2x6112 : Inherits AssignedUnitModel
 
         Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
         ' This return is reached only after a score and message are set on the success path.
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Success)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -483,15 +483,15 @@ Friend Class AU2x6112 : Inherits AssignedUnitModel
             ' When common tasks do not succeed, the normal closing steps are skipped. Only a
             ' Fail state also closes every file in the Jalralor folders. Every non-success
             ' state still restores the application settings before returning.
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' Bien  tester si la présentation active est celle qui a été ouverte par JALRALOR.
                 ' La meilleur stratégie est de fermer tous les documents JALRALOR_.*
 
-                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Fail Then
+                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
 
                     Dim closeState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-                    If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+                    If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                         Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return closeState
@@ -517,7 +517,7 @@ Friend Class AU2x6112 : Inherits AssignedUnitModel
 
             ' Fermer les fichiers de sorties
             state = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
 
@@ -533,7 +533,7 @@ Friend Class AU2x6112 : Inherits AssignedUnitModel
             ' Ferme  tous les fichiers Templates dans les chemins \JALRALOR 
             ' physiquement dans Mes documents\"section"
             state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return state
             End If
@@ -544,7 +544,7 @@ Friend Class AU2x6112 : Inherits AssignedUnitModel
 
 
             state = My.Component.TestComplete.FinalTasks(Me.Resources, Me.Paths)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return state

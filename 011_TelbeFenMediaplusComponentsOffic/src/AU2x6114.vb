@@ -37,7 +37,7 @@ Friend Class AU2x6114
     ''' until InitComplete runs.
     ''' </summary>
     Private numberParagraphs As Integer = 0
-    Private presentation As PowerPoint.Presentation = Nothing
+    Private presentation As Microsoft.Office.Interop.PowerPoint.Presentation = Nothing
 
 #End Region
 
@@ -199,7 +199,7 @@ Friend Class AU2x6114
                 ' Open call requests a window (last argument msoTrue) and opens the file
                 ' writable and with its own title (ReadOnly and Untitled are msoFalse), which
                 ' the FileSave commands in InitComplete rely on.
-                My.Component.ApplicationManager.Application.ActiveWindow.WindowState = PowerPoint.PpWindowState.ppWindowMaximized
+                My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Microsoft.Office.Interop.PowerPoint.PpWindowState.ppWindowMaximized
             End If
 
             '-- Sauvegarde les paramètres utilisateur
@@ -208,7 +208,7 @@ Friend Class AU2x6114
             '----------------------------------------------------------
 
             'Split du fichier si besoin
-            state = My.Component.Init.FinalTasks(Resources, Paths, userParameters)
+            My.Component.Init.FinalTasks(Resources, Paths, userParameters)
 
             If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 '-- Cas d'un problème a la fin de la PreInit
@@ -272,7 +272,7 @@ Friend Class AU2x6114
             My.Component.InitComplete.TagShapes(My.Component.ApplicationManager.Application.ActivePresentation, 2, False)
 
             'Affiche le document en mode normal
-            My.Component.ApplicationManager.Application.ActiveWindow.ViewType = PowerPoint.PpViewType.ppViewNormal
+            My.Component.ApplicationManager.Application.ActiveWindow.ViewType = Microsoft.Office.Interop.PowerPoint.PpViewType.ppViewNormal
 
             'Contrôle du nombre de paragraphes et tagage
             numberParagraphs = My.Component.ApplicationManager.Application.ActivePresentation.Slides(2).Shapes(2).TextFrame.TextRange.Paragraphs.Count
@@ -562,7 +562,7 @@ Friend Class AU2x6114
             ' are restored in every case, but presentation settings and dictionaries are not.
             If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
-                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Error Then
+                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
 
                     'Ferme le fichier dans le dossier source
                     state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
@@ -667,7 +667,7 @@ Friend Class AU2x6114
     ''' adjacent word pairs instead of single words. Errors other than
     ''' WindowsApplicationException are wrapped without an error number.
     ''' </summary>
-    Public Function FindText(ByVal textRange As PowerPoint.TextRange, ByVal textToFind As String, Optional ByVal twoWords As Boolean = False) As Integer
+    Public Function FindText(ByVal textRange As Microsoft.Office.Interop.PowerPoint.TextRange, ByVal textToFind As String, Optional ByVal twoWords As Boolean = False) As Integer
 
         Dim iNbrFind As Integer = 0
 

@@ -84,12 +84,12 @@ Friend Class AU2x6115
             ' These early returns happen before CommonTasks and before the user settings are
             ' saved.
             objReadyState = My.Component.PreInit.isApplicationInstalled(Resources)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.RS_OK Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return objReadyState
             End If
             objReadyState = My.Component.PreInit.IsDialogBoxClosed(Resources)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.RS_OK Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return objReadyState
             End If
@@ -103,7 +103,7 @@ Friend Class AU2x6115
 
             'Taches finales
             objReadyState = My.Component.PreInit.FinalTasks(Resources)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.RS_OK Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return objReadyState
             End If
@@ -133,7 +133,7 @@ Friend Class AU2x6115
         Try
             objReadyState = My.Component.Init.CommonTasks(Resources, Paths)
 
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.RS_OK Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "Init")
                 Return objReadyState
             End If
@@ -214,7 +214,7 @@ Friend Class AU2x6115
 
             'Taches finales
             Dim objReadyState As AssignedUnit.ReadyState = My.Component.InitComplete.FinalTasks(Resources, Paths)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.RS_OK Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return objReadyState
             End If
@@ -240,7 +240,7 @@ Friend Class AU2x6115
         Try
             Dim objReadyState As AssignedUnit.ReadyState
             objReadyState = My.Component.PreTest.CommonTasks(Resources)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.RS_OK Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return objReadyState
             End If
@@ -250,7 +250,7 @@ Friend Class AU2x6115
 
             'obtenir la présentation
             objReadyState = My.Component.PreTest.GetPresentation(Resources, Paths, presentation, Resources.GetStringValue("File_DestinationName_1"))
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.RS_OK Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return objReadyState
             End If
@@ -258,42 +258,42 @@ Friend Class AU2x6115
 
             'Presentation active
             objReadyState = My.Component.PreTest.IsPresentationActive(Resources, presentation)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.RS_OK Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return objReadyState
             End If
 
             'Tag ok
             objReadyState = My.Component.PreTest.TagOk(Resources, presentation)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.RS_OK Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return objReadyState
             End If
 
             'Nombre de diapositives 5
             objReadyState = My.Component.PreTest.SlidesOk(Resources, presentation, 5)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.RS_OK Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return objReadyState
             End If
 
             'TagShapeOk
             objReadyState = My.Component.PreTest.TagShapeOk(Resources, presentation, 2, "JALRALOR2", stateShape, False)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.RS_OK Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return objReadyState
             End If
 
             ' Le nombre de paragraphes du texte doit être inchangé
             objReadyState = My.Component.PreTest.IsNumberparagraphOK(Resources, presentation, 2, stateShape.ShapeIndex, numberParagraphs)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.RS_OK Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return objReadyState
             End If
 
             'Taches finales
             objReadyState = My.Component.PreTest.FinalTasks(Resources)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.RS_OK Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return objReadyState
             End If
@@ -336,21 +336,21 @@ Friend Class AU2x6115
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_C")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.RS_OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             ' Action Utilisateur Incorrect - le tiret a été changé
             If presentation.Slides(2).Shapes(lintIndiceShape).TextFrame.TextRange.Paragraphs(4).Text = Resources.GetStringValue("Var_BlueWord") Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_A")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.RS_OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             ' Action Utilisateur Incorrect - le paragraphe n'est pas synonynme 
             If presentation.Slides(2).Shapes(lintIndiceShape).TextFrame.TextRange.Paragraphs(4).Text.ToLower.Trim <> Resources.GetStringValue("Var_Synonym").ToLower Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.RS_OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'Tout est bon
@@ -369,7 +369,7 @@ Friend Class AU2x6115
         End Try
 
         Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.RS_OK)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As AssignedUnit.ReadyState
@@ -378,13 +378,13 @@ Friend Class AU2x6115
         Try
             Dim objReadyState As AssignedUnit.ReadyState
             objReadyState = My.Component.TestComplete.CommonTasks(Resources)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.RS_OK Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' On abort, files in the working and template folders are closed first. If that
                 ' fails, the method returns before the user settings are restored.
-                If objReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.RS_Abort Then
+                If objReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim objCloseReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If objCloseReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.RS_OK Then
+                    If objCloseReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return objCloseReadyState
                     End If
@@ -406,7 +406,7 @@ Friend Class AU2x6115
 
             'Fermer tous les autres fichiers
             objReadyState = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.RS_OK Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return objReadyState
             End If
@@ -416,7 +416,7 @@ Friend Class AU2x6115
 
             'Fermer les fichiers dans le working et template
             objReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.RS_OK Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return objReadyState
             End If
@@ -426,7 +426,7 @@ Friend Class AU2x6115
 
             'taches finales
             objReadyState = My.Component.TestComplete.FinalTasks(Resources, Paths)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.RS_OK Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return objReadyState
             End If

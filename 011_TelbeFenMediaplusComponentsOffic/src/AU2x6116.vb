@@ -207,7 +207,7 @@ Friend Class AU2x6116
         Try
 
                 dim findreplaceDialogBox As DialogBox.enuFindReplaceDialogBox = dialogBoxTool.hasFindReplaceDialogBoxOpened(My.Component.ApplicationManager.getProcess.MainWindowHandle)
-                if findreplaceDialogBox <> DialogBox.enuFindReplaceDialogBox.none then dialogBoxTool.CloseFindReplaceDialogBox(My.Component.ApplicationManager.getProcess.MainWindowHandle)
+                if findreplaceDialogBox <> DialogBox.enuFindReplaceDialogBox.nodialog then dialogBoxTool.CloseFindReplaceDialogBox(My.Component.ApplicationManager.getProcess.MainWindowHandle)
 
             '' Taches communes
             Dim loReadyState As ReadyState = My.Component.PreTest.CommonTasks(Resources)
@@ -371,14 +371,14 @@ Friend Class AU2x6116
             	' Any open Find or Replace dialog is closed here and, unlike in PreTest, it is not
             	' reopened.
             	dim findreplaceDialogBox As DialogBox.enuFindReplaceDialogBox = dialogBoxTool.hasFindReplaceDialogBoxOpened(My.Component.ApplicationManager.getProcess.MainWindowHandle)
-                if findreplaceDialogBox <> DialogBox.enuFindReplaceDialogBox.none then dialogBoxTool.CloseFindReplaceDialogBox(My.Component.ApplicationManager.getProcess.MainWindowHandle)
+                if findreplaceDialogBox <> DialogBox.enuFindReplaceDialogBox.nodialog then dialogBoxTool.CloseFindReplaceDialogBox(My.Component.ApplicationManager.getProcess.MainWindowHandle)
 
             '' Taches communes
             Dim loReadyState As ReadyState = My.Component.TestComplete.CommonTasks(Resources)
             If loReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' Only a critical error also closes the files in the user and template folders;
                 ' any non-Ok state still restores the application parameters before returning.
-                If loReadyState.ReadyState = ReadyState.EnuReadyState.CriticalError Then
+                If loReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
                     'Suppression de tous les fichiers qui sont situés dans le dossier UserPath et TemplatePath
                     Dim res As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If res.ReadyState <> ReadyState.EnuReadyState.Ok Then

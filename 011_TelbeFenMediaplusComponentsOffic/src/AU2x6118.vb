@@ -23,7 +23,7 @@ Friend Class AU2x6118
 #Region "Proprietes"
 
     Private userParameters As Tools.UserParameters
-    Private presentation As powerpoint.Presentation = Nothing
+    Private presentation As Microsoft.Office.Interop.PowerPoint.Presentation = Nothing
 
     Public Overrides ReadOnly Property Guid As Guid
         Get
@@ -66,13 +66,13 @@ Friend Class AU2x6118
             Dim oResult As AssignedUnit.ReadyState
             ' Verification de la version de l'application reelement installee
             oResult = My.Component.PreInit.isApplicationInstalled(Me.Resources)
-            If oResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If oResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return oResult
             End If
             ' Verification que les boites de dialogues de Cours à Options sont fermees
             oResult = My.Component.PreInit.IsDialogBoxClosed(Me.Resources)
-            If oResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If oResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return oResult
             End If
@@ -82,7 +82,7 @@ Friend Class AU2x6118
             userParameters = My.Component.PreInit.SaveParamApplication(Me.Resources)
             ' Code spécifique à ce document
             oResult = My.Component.PreInit.FinalTasks(Me.Resources)
-            If oResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If oResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return oResult
             End If
@@ -119,7 +119,7 @@ Friend Class AU2x6118
             Dim rReadyState As AssignedUnit.ReadyState = My.Component.Init.CommonTasks(Me.Resources, Paths)
             ' A non-Ready result from the common tasks returns before anything is copied or
             ' opened, leaving presentation as it was.
-            If rReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If rReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "Init")
                 Return rReadyState
             End If
@@ -141,7 +141,7 @@ Friend Class AU2x6118
             presentation = My.Component.ApplicationManager.Application.Presentations.Open(Paths.WorkingFile(Resources, CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1")), MsoTriState.msoFalse, MsoTriState.msoFalse, MsoTriState.msoTrue)
             ' The window is maximized only when Open returned a presentation.
             If Not presentation Is Nothing Then
-                My.Component.ApplicationManager.Application.ActiveWindow.WindowState = powerpoint.PpWindowState.ppWindowMaximized
+                My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Microsoft.Office.Interop.PowerPoint.PpWindowState.ppWindowMaximized
             End If
             ' Sauvegarde des paramètres utilisateur spécifiques à PowerPoint
             My.Component.Init.SaveParamPresentation(userParameters)
@@ -178,7 +178,7 @@ Friend Class AU2x6118
             ' Reglages communs
             My.Component.InitComplete.CommonTasks(presentation)
             ' Activation de la premiere slide en vu normal
-            My.Component.InitComplete.ActiveSlide(powerpoint.PpViewType.ppViewNormal, 3, True)
+            My.Component.InitComplete.ActiveSlide(Microsoft.Office.Interop.PowerPoint.PpViewType.ppViewNormal, 3, True)
             ' FileSave acts on the active presentation after the slide is selected, so the
             ' file on disk holds the prepared state before the learner works on it.
             My.Component.ApplicationManager.Application.CommandBars.ExecuteMso("FileSave")
@@ -186,7 +186,7 @@ Friend Class AU2x6118
             Dim rResult As AssignedUnit.ReadyState = My.Component.InitComplete.FinalTasks(Me.Resources, Paths)
             ' FinalTasks runs only after the save. A non-Ready result is returned as is, and
             ' the presentation stays open.
-            If rResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If rResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return rResult
             End If
@@ -215,7 +215,7 @@ Friend Class AU2x6118
         Tracehelp.DebutTrace(Me.GetType.ToString, "PreTest")
         Try
             Dim oReadyState As ReadyState = My.Component.PreTest.CommonTasks(Me.Resources)
-            If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oReadyState
             End If
@@ -224,31 +224,31 @@ Friend Class AU2x6118
             ' The presentation from Init is passed in. IsPresentationActive, TagOk and
             ' SlidesOk below check whatever presentation holds after this call.
             oReadyState = My.Component.PreTest.GetPresentation(Me.Resources, Paths, presentation, CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
-            If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oReadyState
             End If
             ' Verification que la presentation a récupérer est bien active.
             oReadyState = My.Component.PreTest.IsPresentationActive(Me.Resources, presentation)
-            If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oReadyState
             End If
             ' Verification du tag JALRALOR
             oReadyState = My.Component.PreTest.TagOk(Me.Resources, presentation)
-            If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oReadyState
             End If
             ' Verification des slides
             oReadyState = My.Component.PreTest.SlidesOk(Me.Resources, presentation, 5)
-            If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oReadyState
             End If
             ' Reglages communs. Effectue toutes les verifications du PreTest, non modifiable
             oReadyState = My.Component.PreTest.FinalTasks(Me.Resources)
-            If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oReadyState
             End If
@@ -289,7 +289,7 @@ Friend Class AU2x6118
                 ' A wrong answer is still a normal outcome. The phase reports Ready, and only
                 ' the score and message carry the failure. Exceptions are kept for errors in
                 ' reaching the presentation.
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             Else
                 result.Score = 100
                 result.Message = Me.Resources.HtmlWellDone
@@ -308,7 +308,7 @@ Friend Class AU2x6118
         Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
         ' Both outcomes end as Ready, and unlike the other phases Test does not hand over to
         ' the base implementation.
-        Return New ReadyState(ReadyState.EnuReadyState.Ready)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
     End Function
 
     ''' -----------------------------------------------------------------------------
@@ -323,11 +323,11 @@ Friend Class AU2x6118
             Dim oResult As ReadyState = My.Component.TestComplete.CommonTasks(Me.Resources)
             ' Any non-Ready state from the common tasks takes the early path. Only Restart
             ' closes files before the settings are restored.
-            If oResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If oResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' S'il reste une boite de dialogue PowerPoint ouverte il faut la fermer avant de fermer PowerPoint.
-                If oResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Restart Then
+                If oResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim oCloseResult As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)
-                    If oCloseResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                    If oCloseResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return oCloseResult
                     End If
@@ -343,7 +343,7 @@ Friend Class AU2x6118
             ' Fermer de tous les fichiers
             My.Component.TestComplete.CloseWorkingFile(Me.Resources, 1)
             oResult = My.Component.TestComplete.CloseOtherFiles(Me.Resources) ' Life MANTIS 75491
-            If oResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If oResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return oResult
             End If
@@ -352,7 +352,7 @@ Friend Class AU2x6118
             My.Component.TestComplete.RestoreParamApplication(userParameters)
             ' Fermer tous les fichiers PowerPoint dans le dossier de travail et Template
             oResult = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)
-            If oResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If oResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return oResult
             End If
@@ -361,7 +361,7 @@ Friend Class AU2x6118
             My.Component.TestComplete.QuitAppForHiddenPresentation()
             ' Reglages communs, insertion en fin d'unite
             oResult = My.Component.TestComplete.FinalTasks(Me.Resources, Paths)
-            If oResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If oResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return oResult
             End If

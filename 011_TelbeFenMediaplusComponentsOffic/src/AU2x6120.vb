@@ -93,14 +93,14 @@ Inherits AssignedUnitModel
         Try
             ' Est ce que l'application est bien installé ?
             Dim pReadyState As ReadyState = My.Component.PreInit.isApplicationInstalled(Resources)
-            If pReadyState.ReadyState <> AssignedUnit.EnuReadyState.Ok Then
+            If pReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return pReadyState
             End If
 
             ' PREALABLE : Est ce que toutes les fenêtres externes à PowerPoint sont bien fermées ?
             pReadyState = My.Component.PreInit.IsDialogBoxClosed(Resources)
-            If pReadyState.ReadyState <> AssignedUnit.EnuReadyState.Ok Then
+            If pReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return pReadyState
             End If
@@ -115,7 +115,7 @@ Inherits AssignedUnitModel
 
             ' Achèvement des taches de preinit de fin d'unité
             pReadyState = My.Component.PreInit.FinalTasks(Resources)
-            If pReadyState.ReadyState <> AssignedUnit.EnuReadyState.Ok Then
+            If pReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return pReadyState
 
@@ -150,7 +150,7 @@ Inherits AssignedUnitModel
             ' PREALABLE : Est ce que l'application est bien installé ?
             Dim pReadyState As ReadyState = My.Component.Init.CommonTasks(Resources, Paths)
 
-            If pReadyState.ReadyState <> AssignedUnit.EnuReadyState.Ok Then
+            If pReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "Init")
                 Return pReadyState
             End If
@@ -158,7 +158,7 @@ Inherits AssignedUnitModel
             ' Préparation de l'objet FolderInfos avec la liste des dossiers et les fichiers sources à déposer lors de l'initialisation
             objFolderInfos = New FolderInfos()
             objFolderInfos.SourceFolder = Paths.SourceFilePath
-            objFolderInfos.DestinationFolder = Paths.DestinationFilePath(Resources)
+            objFolderInfos.DestinationFolder = Paths.WorkingFolder(Resources)
 
 
             ' Activate comes before Add, so any presentation added here opens in the foreground
@@ -224,7 +224,7 @@ Inherits AssignedUnitModel
             My.Component.InitComplete.testSave = False
 
             Dim ReadyState As ReadyState = My.Component.InitComplete.FinalTasks(Resources, Paths)
-            If ReadyState.ReadyState <> AssignedUnit.EnuReadyState.Ok Then
+            If ReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return ReadyState
             End If
@@ -252,14 +252,14 @@ Inherits AssignedUnitModel
             ' PREALABLE : Est ce que l'application est bien installé ?
             Dim ReadyState As ReadyState = My.Component.PreTest.CommonTasks(Resources)
 
-            If ReadyState.ReadyState <> AssignedUnit.EnuReadyState.Ok Then
+            If ReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyState
             End If
 
             ' Achèvement des taches de pretest de fin d'unité
             ReadyState = My.Component.PreTest.FinalTasks(Resources)
-            If ReadyState.ReadyState <> AssignedUnit.EnuReadyState.Ok Then
+            If ReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyState
             End If
@@ -293,7 +293,7 @@ Inherits AssignedUnitModel
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_A")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return New ReadyState(AssignedUnit.EnuReadyState.Ok)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' Vérifions si la présentation est bien nommée
@@ -301,7 +301,7 @@ Inherits AssignedUnitModel
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New ReadyState(AssignedUnit.EnuReadyState.Ok)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' Vérifions si le document a été modifié
@@ -309,7 +309,7 @@ Inherits AssignedUnitModel
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New ReadyState(AssignedUnit.EnuReadyState.Ok)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
 
@@ -324,7 +324,7 @@ Inherits AssignedUnitModel
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_C")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New ReadyState(AssignedUnit.EnuReadyState.Ok)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' Every grading path returns Ok. The result is carried only by Score, which is 0 or
@@ -344,7 +344,7 @@ Inherits AssignedUnitModel
         End Try
         ' Reached only by the 100 path. The 0 paths return early with their own trace.
         Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New ReadyState(AssignedUnit.EnuReadyState.Ok)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
     End Function
 
     ''' <summary>
@@ -390,13 +390,13 @@ Inherits AssignedUnitModel
             ' PREALABLE : Est ce que l'application est bien installé ?
             Dim ReadyState As ReadyState = My.Component.TestComplete.CommonTasks(Resources)
 
-            If ReadyState.ReadyState <> AssignedUnit.EnuReadyState.Ok Then
+            If ReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' Only Fail closes the files in the working folders. Any other non-Ok state skips
                 ' straight to restoring the application settings.
-                If ReadyState.ReadyState = AssignedUnit.EnuReadyState.Fail Then
+                If ReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
 
-                    Dim myReadyState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.DestinationFilePath(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If myReadyState.ReadyState <> AssignedUnit.EnuReadyState.Ok Then
+                    Dim myReadyState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
+                    If myReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return myReadyState
                     End If
@@ -415,11 +415,11 @@ Inherits AssignedUnitModel
             My.Component.TestComplete.RestoreParamPresentation(userParameters)
 
             ' Fermeture de la présentation créée par l'élève
-            My.Component.TestComplete.CloseNewFilesCreated(listPresentations, Paths.DestinationFilePath(Resources))
+            My.Component.TestComplete.CloseNewFilesCreated(listPresentations, Paths.WorkingFolder(Resources))
 
             ' Fermeture des autres fichiers non enregistrés par l'utilisateur
             ReadyState = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If ReadyState.ReadyState <> AssignedUnit.EnuReadyState.Ok Then
+            If ReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return ReadyState
             End If
@@ -427,8 +427,8 @@ Inherits AssignedUnitModel
             ' Phase 11: Reconfiguration des paramètres à leur valeur d'origine
             My.Component.TestComplete.RestoreParamApplication(userParameters)
 
-            ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.DestinationFilePath(Resources), Paths.TemplateFolder(Resources), Resources)
-            If ReadyState.ReadyState <> AssignedUnit.EnuReadyState.Ok Then
+            ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
+            If ReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return ReadyState
             End If
@@ -438,7 +438,7 @@ Inherits AssignedUnitModel
 
             ' Achèvement des taches du test complete de fin d'unité
             ReadyState = My.Component.TestComplete.FinalTasks(Resources, Paths)
-            If ReadyState.ReadyState <> AssignedUnit.EnuReadyState.Ok Then
+            If ReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return ReadyState
             End If

@@ -205,7 +205,7 @@ Friend Class AU2x6201
     Public Overrides Function InitComplete() As AssignedUnit.ReadyState
 
         Dim utilsTag As New Tag()
-        Dim utilsCommon As New Common()
+        Dim utilsCommon As New Tools.Common()
 
         Tracehelp.DebutTrace(Me.GetType().ToString(), "InitComplete")
 
@@ -566,7 +566,7 @@ Friend Class AU2x6201
             ' When CommonTasks is not Ok, files in the folders are closed only for Nok.
             ' Application settings are still restored before the state is returned.
             If StateResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                If StateResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Nok Then
+                If StateResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim closeResult = TestComplete2.CloseAllFilesInJalralorFolders(Paths(MyBase.Resources), Paths.TemplateFolder(MyBase.Resources), MyBase.Resources)
                     If closeResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")

@@ -117,14 +117,14 @@ Friend Class AU2x6202
             ' Each check returns its non-Ready state straight to the caller, and FinTrace is
             ' called before every return to pair with DebutTrace. The base PreInit is reached
             ' only when every check is Ready.
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return objReadyState
             End If
 
             'Verifier si la boite de dialogue est fermee
             objReadyState = My.Component.PreInit.IsDialogBoxClosed(Resources)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return objReadyState
             End If
@@ -138,7 +138,7 @@ Friend Class AU2x6202
             'Taches de test supplementaires 
             'Lancer les taches finales de préinitialisation
             objReadyState = My.Component.PreInit.FinalTasks(Resources)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return objReadyState
             End If
@@ -183,7 +183,7 @@ Friend Class AU2x6202
             readyState = My.Component.Init.CommonTasks(Resources, Paths)
 
             ' If the common tasks are not ready, nothing is copied or opened.
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Init")
                 Return readyState
             End If
@@ -272,7 +272,7 @@ Friend Class AU2x6202
             'Lancer les taches finales de initialisation
             Dim objReadyState As ReadyState
             objReadyState = My.Component.InitComplete.FinalTasks(Resources, Paths)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return objReadyState
             End If
@@ -315,7 +315,7 @@ Friend Class AU2x6202
             objReadyState = My.Component.PreTest.CommonTasks(Resources)
             ' The order matters: the presentation must be found and active before tags,
             ' slides, theme, word and layout are checked against it.
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return objReadyState
             End If
@@ -325,13 +325,13 @@ Friend Class AU2x6202
 
             'Ouvrir la présentation si elle n'est pas ouverte
             objReadyState = My.Component.PreTest.GetPresentation(Resources, Paths, presentation, Resources.GetStringValue("File_DestinationName_1"))
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return objReadyState
             End If
             'vérifier si la bonne fenetre de l'application est active
             objReadyState = My.Component.PreTest.IsPresentationActive(Resources, presentation)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return objReadyState
             End If
@@ -339,50 +339,50 @@ Friend Class AU2x6202
             '7. le test :
             '7.3. Vérifier que les balises sont correctes
             objReadyState = My.Component.PreTest.TagOk(Resources, presentation)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return objReadyState
             End If
             '7.4. le test : Vérifier que le nombre de diapositives standards est correct.
             objReadyState = My.Component.PreTest.SlidesOk(Resources, presentation, 5)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return objReadyState
             End If
             '7.6. Verifier que le theme du fichier est un theme Facette
             objReadyState = My.Component.PreTest.isFacetteTheme(Resources, presentation.SlideMaster.Theme)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return objReadyState
             End If
             '7.7. Verifier que les tags sont corrects pour la diapo
             objReadyState = My.Component.PreTest.TagShapeOk(Resources, presentation, 3, "JALRALOR2", shapeStateJALRALOR2_3, False)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return objReadyState
             End If
 
             '7.8. Verifier que le parametre saisi par l'utilisateur est correct concernant le nombre de paragraphes
             objReadyState = My.Component.PreTest.IsNumberparagraphOK(Resources, presentation, 3, shapeStateJALRALOR2_3.ShapeIndex, userParameters.NumberParagraph)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return objReadyState
             End If
             'Verifier la position du mot
             objReadyState = My.Component.PreTest.IsWordOK(Resources, presentation, 3, 2, 3, "1960", wordPosition)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return objReadyState
             End If
             '9.1. S'assurer que la mise en page de la diapositive n'a pas été modifiée
             objReadyState = My.Component.PreTest.IsSlideMasterOK(Resources, presentation, shapeCount, 3, 5, customLayout, shapeLayout)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return objReadyState
             End If
             'Verifier que la mise en page de la diapo etudiante n'a pas ete modifiee
             objReadyState = CheckLayout(Resources, presentation, customLayout)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return objReadyState
             End If
@@ -390,7 +390,7 @@ Friend Class AU2x6202
             '10.Taches de test supplementaires 
             'Lancer les taches finales de pre test
             objReadyState = My.Component.PreTest.FinalTasks(Resources)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return objReadyState
             End If
@@ -446,7 +446,7 @@ Friend Class AU2x6202
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
                 ' A wrong answer is still a normal outcome. It returns Ready with score 0, so
                 ' only exceptions signal errors.
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' PowerPoint returns an empty font name for a range that mixes fonts. A non-empty
@@ -458,7 +458,7 @@ Friend Class AU2x6202
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_C")
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             ' The whole word must use one font; a single differing character means only part
             ' of it was reformatted (response B). For "1960" the loop compares characters 2, 3
@@ -470,7 +470,7 @@ Friend Class AU2x6202
                     result.Score = 0
                     result.Message = Resources.GetStringValue("Html_Response_B")
                     Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
             Next
             ' Full marks are given only when the word's font changed, the shape's text is
@@ -494,7 +494,7 @@ Friend Class AU2x6202
 
         End Try
         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     ''' <summary>
@@ -511,14 +511,14 @@ Friend Class AU2x6202
             Dim objReadyState As ReadyState
             'Les actions communes de testcomplete
             objReadyState = My.Component.TestComplete.CommonTasks(Resources)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Dim readyStateJalralor As ReadyState
                 ' If the common tasks report No_Ready, the files in the working folders are
                 ' closed first. If that fails, its state is returned as is and no settings are
                 ' restored.
-                If objReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.No_Ready Then
+                If objReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     readyStateJalralor = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If readyStateJalralor.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                    If readyStateJalralor.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return readyStateJalralor
                     End If
@@ -535,7 +535,7 @@ Friend Class AU2x6202
             My.Component.TestComplete.CloseWorkingFile(Resources, 1)
             'Fermer les autres fichiers de la session de tuto
             objReadyState = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return objReadyState
             End If
@@ -544,7 +544,7 @@ Friend Class AU2x6202
 
             'Fermer l'application pour le passage à l'unité suivante
             objReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return objReadyState
             End If
@@ -552,7 +552,7 @@ Friend Class AU2x6202
 
             'Lancer les taches finales de fin de test
             objReadyState = My.Component.TestComplete.FinalTasks(Resources, Paths)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return objReadyState
             End If
@@ -614,7 +614,7 @@ Friend Class AU2x6202
             Tools.Tracehelp.FinTrace(Me.GetType.ToString, "CheckLayout", "OK")
             ' The message content is attached here too, but with Ready no dialog outcome is
             ' requested.
-            Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready, msgContent)
+            Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok, msgContent)
         Catch ex As WindowsApplicationException
             Tools.Tracehelp.FinTrace(Me.GetType.ToString, "CheckLayout")
             Throw

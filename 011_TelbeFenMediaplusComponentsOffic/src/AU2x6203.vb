@@ -76,13 +76,13 @@ Friend Class AU2x6203
 
         Try
             oState = My.Component.PreInit.isApplicationInstalled(Resources)
-            If oState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK Then
+            If oState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return oState
             End If
 
             oState = My.Component.PreInit.IsDialogBoxClosed(Resources)
-            If oState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK Then
+            If oState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return oState
             End If
@@ -95,7 +95,7 @@ Friend Class AU2x6203
 
 
             oState = My.Component.PreInit.FinalTasks(Resources)
-            If oState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK Then
+            If oState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return oState
             End If
@@ -125,7 +125,7 @@ Friend Class AU2x6203
         Try
             Dim myState As AssignedUnit.ReadyState
             myState = My.Component.Init.CommonTasks(Resources, Paths)
-            If myState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK Then
+            If myState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "Init")
                 Return myState
             End If
@@ -177,7 +177,7 @@ Friend Class AU2x6203
 
     Public Overrides Function InitComplete() As AssignedUnit.ReadyState
         Dim tagHelper As New Tag()
-        Dim CommonHelper As New Common()
+        Dim CommonHelper As New Tools.Common()
         Tracehelp.DebutTrace(Me.GetType.ToString(), "InitComplete")
 
         Try
@@ -209,7 +209,7 @@ Friend Class AU2x6203
             ' By this point the working file has been saved with the tagging and state set up
             ' above, so the learner starts from that saved copy.
             myState = My.Component.InitComplete.FinalTasks(Resources, Paths)
-            If myState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK Then
+            If myState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "InitComplete")
                 Return myState
             End If
@@ -238,7 +238,7 @@ Friend Class AU2x6203
         Try
             Dim myState As AssignedUnit.ReadyState
             myState = My.Component.PreTest.CommonTasks(Resources)
-            If myState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK Then
+            If myState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return myState
             End If
@@ -246,19 +246,19 @@ Friend Class AU2x6203
             ApplicationManager.Activate(False)
 
             myState = My.Component.PreTest.GetPresentation(Resources, Paths, workingPresentation, Resources.GetStringValue("File_DestinationName_1"))
-            If myState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK Then
+            If myState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return myState
             End If
 
             myState = My.Component.PreTest.IsPresentationActive(Resources, workingPresentation)
-            If myState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK Then
+            If myState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return myState
             End If
 
             myState = My.Component.PreTest.TagOk(Resources, workingPresentation)
-            If myState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK Then
+            If myState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return myState
             End If
@@ -266,7 +266,7 @@ Friend Class AU2x6203
             ' Checks run in a fixed order, and the first state that is not OK is returned without
             ' running the rest.
             myState = My.Component.PreTest.SlidesOk(Resources, workingPresentation, 5)
-            If myState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK Then
+            If myState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return myState
             End If
@@ -274,7 +274,7 @@ Friend Class AU2x6203
             ' From here on, shapeStateJALRALOR2_3.ShapeIndex identifies the shape that the
             ' paragraph check and Test read on slide 3.
             myState = My.Component.PreTest.TagShapeOk(Resources, workingPresentation, 3, "JALRALOR2", shapeStateJALRALOR2_3, False)
-            If myState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK Then
+            If myState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return myState
             End If
@@ -282,7 +282,7 @@ Friend Class AU2x6203
             ' Passing this check requires the same paragraph count that InitComplete stored in
             ' savedParameters.NumberParagraph.
             myState = My.Component.PreTest.IsNumberparagraphOK(Resources, workingPresentation, 3, shapeStateJALRALOR2_3.ShapeIndex, savedParameters.NumberParagraph)
-            If myState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK Then
+            If myState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return myState
             End If
@@ -291,7 +291,7 @@ Friend Class AU2x6203
             ' slide 3.
             myState = My.Component.PreTest.IsWordOK(Resources, workingPresentation, 3, 2, 5, "Wood", wordPosition)
 
-            If myState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK Then
+            If myState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return myState
             End If
@@ -299,7 +299,7 @@ Friend Class AU2x6203
 
             myState = My.Component.PreTest.IsSlideMasterOK(Resources, workingPresentation, shapeCount, 3, 5, slideMasterLayout, shapeLayout)
 
-            If myState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK Then
+            If myState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return myState
             End If
@@ -309,13 +309,13 @@ Friend Class AU2x6203
             ' CheckLayout_Error.
             myState = CheckLayout(Resources, workingPresentation, slideMasterLayout)
 
-            If myState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK Then
+            If myState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return myState
             End If
 
             myState = My.Component.PreTest.FinalTasks(Resources)
-            If myState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK Then
+            If myState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return myState
             End If
@@ -354,14 +354,14 @@ Friend Class AU2x6203
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_A")
                 Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_A")
-                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK)
+                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             If wordBois.Text.Trim <> "Wood" Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_B")
-                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK)
+                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Each call saves a fresh XML copy of the presentation before reading it.
@@ -369,7 +369,7 @@ Friend Class AU2x6203
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_C")
                 Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_C")
-                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK)
+                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' The failing branches also return ReadyStateOK, so the outcome lives only in
@@ -391,7 +391,7 @@ Friend Class AU2x6203
         End Try
 
         Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Ok")
-        Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK)
+        Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -401,14 +401,14 @@ Friend Class AU2x6203
         Try
             Dim myState As AssignedUnit.ReadyState
             myState = My.Component.TestComplete.CommonTasks(Resources)
-            If myState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK Then
+            If myState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On AbortAll, the files in the working and template folders are closed first.
                 ' Application settings are restored on this early path too, and then the original
                 ' state is returned.
-                If myState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.AbortAll Then
+                If myState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim myState2 As AssignedUnit.ReadyState
                     myState2 = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If myState2.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK Then
+                    If myState2.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                         Return myState2
                     End If
@@ -428,7 +428,7 @@ Friend Class AU2x6203
             ' Application settings are restored only after the other files have closed.
             myState = My.Component.TestComplete.CloseOtherFiles(Resources)
 
-            If myState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK Then
+            If myState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return myState
             End If
@@ -439,7 +439,7 @@ Friend Class AU2x6203
 
             myState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
 
-            If myState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK Then
+            If myState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return myState
             End If
@@ -448,7 +448,7 @@ Friend Class AU2x6203
 
             myState = My.Component.TestComplete.FinalTasks(Resources, Paths)
 
-            If myState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK Then
+            If myState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return myState
             End If
@@ -587,7 +587,7 @@ Friend Class AU2x6203
             End If
 
             Tracehelp.FinTrace(Me.GetType.ToString(), "CheckLayout", "OK")
-            Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK, messageBoxContent)
+            Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok, messageBoxContent)
 
         Catch ex As WindowsApplicationException
             Tracehelp.FinTrace(Me.GetType.ToString(), "CheckLayout")

@@ -36,7 +36,7 @@ Friend Class AU2x6204
     ''' <summary>
     ''' Passed to IsSlideMasterOK and then read by CheckLayout. It is cleared in TestComplete.
     ''' </summary>
-    Private customLayout As PowerPoint.CustomLayout = Nothing
+    Private customLayout As Microsoft.Office.Interop.PowerPoint.CustomLayout = Nothing
 
     'Shapes
     Private shapeStateJALRALOR2_3 As Tag.ShapeState
@@ -45,7 +45,7 @@ Friend Class AU2x6204
     Private wordPosition As Integer
 
     'Presentations
-    Private presentation As PowerPoint.Presentation = Nothing
+    Private presentation As Microsoft.Office.Interop.PowerPoint.Presentation = Nothing
 
 #End Region ' Attributs
 
@@ -80,14 +80,14 @@ Friend Class AU2x6204
 
             'Vérifier si l'application est installée
             vRes = My.Component.PreInit.isApplicationInstalled(Me.Resources)
-            If vRes.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If vRes.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return vRes
             End If
 
             'Verifier qu'aucune boite de dialogue de l'application n'est ouverte
             vRes = My.Component.PreInit.IsDialogBoxClosed(Me.Resources)
-            If vRes.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If vRes.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return vRes
             End If
@@ -106,7 +106,7 @@ Friend Class AU2x6204
             'Vérifie que l'application n'est pas lancée, désactive les mises à jour automatiques et 
             'affiche l'écran de l'application
             vRes = My.Component.PreInit.FinalTasks(Me.Resources)
-            If vRes.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If vRes.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return vRes
             End If
@@ -138,7 +138,7 @@ Friend Class AU2x6204
         Try
             'Effectuer les tâches du Init principal du composant
             Dim vRes As AssignedUnit.ReadyState = My.Component.Init.CommonTasks(Me.Resources, Me.Paths)
-            If vRes.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If vRes.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "Init")
                 Return vRes
             End If
@@ -165,7 +165,7 @@ Friend Class AU2x6204
             ' InitComplete_Error.
             If presentation IsNot Nothing Then
                 'Fenetres maximisées
-                My.Component.ApplicationManager.Application.ActiveWindow.WindowState = PowerPoint.PpWindowState.ppWindowMaximized
+                My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Microsoft.Office.Interop.PowerPoint.PpWindowState.ppWindowMaximized
             End If
 
             'Sauvegarde des paramètres utilisateurs
@@ -194,7 +194,7 @@ Friend Class AU2x6204
 
     Public Overrides Function InitComplete() As AssignedUnit.ReadyState
         Dim vTAG As New Tag
-        Dim commonTools As New Common
+        Dim commonTools As New Tools.Common
 
         Tracehelp.DebutTrace(Me.GetType.ToString, "InitComplete")
 
@@ -203,7 +203,7 @@ Friend Class AU2x6204
             My.Component.InitComplete.CommonTasks(presentation)
 
             'Activer la slide de test
-            My.Component.InitComplete.ActiveSlide(PowerPoint.PpViewType.ppViewNormal, 3, True)
+            My.Component.InitComplete.ActiveSlide(Microsoft.Office.Interop.PowerPoint.PpViewType.ppViewNormal, 3, True)
 
             'Taguer les shapes
             My.Component.InitComplete.TagShapes(presentation, 3, False)
@@ -223,7 +223,7 @@ Friend Class AU2x6204
             'Tâches finales communes à toutes les phases
             Dim vRes As AssignedUnit.ReadyState = My.Component.InitComplete.FinalTasks(Me.Resources, Me.Paths)
 
-            If vRes.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If vRes.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return vRes
             End If
@@ -257,7 +257,7 @@ Friend Class AU2x6204
             ' Every check returns the first non-ready state unchanged, so order matters. The
             ' presentation is fetched and confirmed active before anything reads its tags, slides
             ' or shapes.
-            If vRes.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If vRes.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return vRes
             End If
@@ -267,21 +267,21 @@ Friend Class AU2x6204
 
             ' Vérifier que la présentation peut être récupérée dans Powerpoint
             vRes = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, presentation, Me.Resources.GetStringValue("File_DestinationName_1"))
-            If vRes.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If vRes.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return vRes
             End If
 
             'Verifier que la présentation est active
             vRes = My.Component.PreTest.IsPresentationActive(Me.Resources, presentation)
-            If vRes.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If vRes.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return vRes
             End If
 
             ' Verifier si les tags sont correctes
             vRes = My.Component.PreTest.TagOk(Me.Resources, presentation)
-            If vRes.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If vRes.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return vRes
             End If
@@ -289,7 +289,7 @@ Friend Class AU2x6204
             ' Verifier si le nombre de slides est cohérent
             vRes = My.Component.PreTest.SlidesOk(Me.Resources, presentation, 5)
 
-            If vRes.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If vRes.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return vRes
             End If
@@ -297,7 +297,7 @@ Friend Class AU2x6204
             ' Verifier qu'aucun design standard ou background n'est présent
             vRes = My.Component.PreTest.isFacetteTheme(Me.Resources, presentation.SlideMaster.Theme)
 
-            If vRes.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If vRes.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return vRes
             End If
@@ -305,7 +305,7 @@ Friend Class AU2x6204
             'Verifier si les shapes sont correctes
 
             vRes = My.Component.PreTest.TagShapeOk(Me.Resources, presentation, 3, "JALRALOR2", shapeStateJALRALOR2_3, False)
-            If vRes.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If vRes.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return vRes
             End If
@@ -313,21 +313,21 @@ Friend Class AU2x6204
             ' ShapeIndex comes from the state handed to TagShapeOk just above, so that check must
             ' run first. The expected count is the one recorded in InitComplete.
             vRes = My.Component.PreTest.IsNumberparagraphOK(Me.Resources, presentation, 3, shapeStateJALRALOR2_3.ShapeIndex, userParams.NumberParagraph)
-            If vRes.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If vRes.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return vRes
             End If
 
             'Vérifier qu'un mot existe avec l'année souhaitée
             vRes = My.Component.PreTest.IsWordOK(Me.Resources, presentation, 3, 2, 3, "1960", wordPosition)
-            If vRes.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If vRes.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return vRes
             End If
 
             'Verifier que le layout existe
             vRes = My.Component.PreTest.IsSlideMasterOK(DirectCast(Me.Resources, V1.ResourceManager), presentation, shapeCount, 3, 5, customLayout, shapeLayout)
-            If vRes.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If vRes.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return vRes
             End If
@@ -336,14 +336,14 @@ Friend Class AU2x6204
             ' stay before this one. A layout still Nothing makes CheckLayout throw.
             vRes = CheckLayout(Me.Resources, presentation, customLayout)
 
-            If vRes.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If vRes.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return vRes
             End If
 
             'Tâches finales
             vRes = My.Component.PreTest.FinalTasks(Me.Resources)
-            If vRes.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If vRes.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return vRes
             End If
@@ -364,9 +364,9 @@ Friend Class AU2x6204
     End Function
 
     Public Overrides Function Test(ByRef result As Interfaces.AssignedUnit.Result) As AssignedUnit.ReadyState
-        Dim shp As PowerPoint.TextFrame = Nothing
+        Dim shp As Microsoft.Office.Interop.PowerPoint.TextFrame = Nothing
         Dim resultRun As Boolean = True
-        Dim word As PowerPoint.TextRange = Nothing
+        Dim word As Microsoft.Office.Interop.PowerPoint.TextRange = Nothing
 
         Tracehelp.DebutTrace(Me.GetType.ToString, "Test")
 
@@ -398,7 +398,7 @@ Friend Class AU2x6204
                 ' response C.
                 result.Message = Me.Resources.GetStringValue("Html_Response_C")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.IsReady)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' wordPosition was passed to IsWordOK in PreTest, and paragraph 3 is read here, so
@@ -414,7 +414,7 @@ Friend Class AU2x6204
                     result.Score = 0
                     result.Message = Me.Resources.GetStringValue("Html_Response_B")
                     Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.IsReady)
+                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
             Next
 
@@ -424,7 +424,7 @@ Friend Class AU2x6204
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_A")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.IsReady)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             Else
                 'Reussite
                 result.Score = 100
@@ -445,7 +445,7 @@ Friend Class AU2x6204
             word = Nothing
         End Try
         Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.IsReady)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As AssignedUnit.ReadyState
@@ -456,14 +456,14 @@ Friend Class AU2x6204
             Dim vRes As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Me.Resources)
 
             ' Si présentation ouverte
-            If vRes.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If vRes.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Dans le cas ou la présentation ne serait pas ouverte, le bench aurait été lancé donc les fichiers doivent être fermés
                 'Fermeture de tous les fichiers dans working et template
-                If vRes.ReadyState = AssignedUnit.ReadyState.EnuReadyState.BlockingError Then
+                If vRes.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     ' Only a blocking error closes the files in the working and template folders.
                     ' Other non-ready states just restore the application settings and return.
                     Dim vReturnTestComplete As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-                    If vReturnTestComplete.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+                    If vReturnTestComplete.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return vReturnTestComplete
                     End If
@@ -484,7 +484,7 @@ Friend Class AU2x6204
 
             'Fermeture des autres fichiers
             vRes = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If vRes.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If vRes.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return vRes
             End If
@@ -494,7 +494,7 @@ Friend Class AU2x6204
 
             'Fermeture de tous les fichiers dans working et template
             vRes = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-            If vRes.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If vRes.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return vRes
             End If
@@ -505,7 +505,7 @@ Friend Class AU2x6204
 
             'Affichage de la boîte de dialogue de demande à recopier le fichier
             vRes = My.Component.TestComplete.FinalTasks(Me.Resources, Me.Paths)
-            If vRes.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If vRes.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return vRes
             End If
@@ -542,7 +542,7 @@ Friend Class AU2x6204
     ''' Builds the warning content before checking so the same object is returned with both
     ''' outcomes.
     ''' </summary>
-    Private Function CheckLayout(auResources As V1.ResourceManager, presentation As PowerPoint.Presentation, customLayout As PowerPoint.CustomLayout) As AssignedUnit.ReadyState
+    Private Function CheckLayout(auResources As V1.ResourceManager, presentation As Microsoft.Office.Interop.PowerPoint.Presentation, customLayout As Microsoft.Office.Interop.PowerPoint.CustomLayout) As AssignedUnit.ReadyState
         Dim errors As New V1.Forms.MessageBoxContent
         Tracehelp.DebutTrace(Me.GetType.ToString, "CheckLayout")
         Try
@@ -557,9 +557,9 @@ Friend Class AU2x6204
             ' than two shapes or paragraphs therefore throws and surfaces as CheckLayout_Error
             ' rather than as the warning dialog.
             If customLayout.Shapes(2).TextFrame.TextRange.Paragraphs(2).Font.Size <> 16 _
-                Or presentation.SlideMaster.TextStyles(PowerPoint.PpTextStyleType.ppBodyStyle).TextFrame.TextRange.Paragraphs(2).Font.Size <> 16 _
+                Or presentation.SlideMaster.TextStyles(Microsoft.Office.Interop.PowerPoint.PpTextStyleType.ppBodyStyle).TextFrame.TextRange.Paragraphs(2).Font.Size <> 16 _
                 Or customLayout.Shapes(2).TextFrame.TextRange.Paragraphs(1).Font.Size <> 18 _
-                Or presentation.SlideMaster.TextStyles(PowerPoint.PpTextStyleType.ppBodyStyle).TextFrame.TextRange.Paragraphs(1).Font.Size <> 18 Then
+                Or presentation.SlideMaster.TextStyles(Microsoft.Office.Interop.PowerPoint.PpTextStyleType.ppBodyStyle).TextFrame.TextRange.Paragraphs(1).Font.Size <> 18 Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "CheckLayout", "ShowDialogAndStartAgain")
                 ' ShowDialogAndStartAgain carries the warning built above. The learner's slide is
                 ' not scored when this is returned.
@@ -567,7 +567,7 @@ Friend Class AU2x6204
             End If
 
             Tracehelp.FinTrace(Me.GetType.ToString, "CheckLayout", "OK")
-            Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.IsReady, errors)
+            Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok, errors)
         Catch ex As WindowsApplicationException
             Tracehelp.FinTrace(Me.GetType.ToString, "CheckLayout")
             Throw

@@ -83,7 +83,7 @@ Friend Class AU2x6207
             rdReady = My.Component.PreInit.isApplicationInstalled(Resources)
             ' Each readiness check returns its non-OK state at once, and the remaining tasks
             ' are skipped.
-            If rdReady.ReadyState <> AssignedUnit.ReadyState.enuReadyState.ReadyOk Then
+            If rdReady.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
 
@@ -91,7 +91,7 @@ Friend Class AU2x6207
             End If
 
             rdReady = My.Component.PreInit.IsDialogBoxClosed(Resources)
-            If rdReady.ReadyState <> AssignedUnit.ReadyState.enuReadyState.ReadyOk Then
+            If rdReady.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
 
@@ -106,7 +106,7 @@ Friend Class AU2x6207
             userParameters = My.Component.PreInit.SaveParamApplication(Resources)
 
             rdReady = My.Component.PreInit.FinalTasks(Resources)
-            If rdReady.ReadyState <> AssignedUnit.ReadyState.enuReadyState.ReadyOk Then
+            If rdReady.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
 
@@ -145,7 +145,7 @@ Friend Class AU2x6207
 
         Try
             Dim rdReady As AssignedUnit.ReadyState = My.Component.Init.CommonTasks(Resources, Paths)
-            If rdReady.ReadyState <> AssignedUnit.ReadyState.enuReadyState.ReadyOk Then
+            If rdReady.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType.ToString, "Init")
 
@@ -239,7 +239,7 @@ Friend Class AU2x6207
             My.Component.ApplicationManager.Application.CommandBars.ExecuteMso("FileSave")
 
             rdReady = My.Component.InitComplete.FinalTasks(Resources, Paths)
-            If rdReady.ReadyState <> AssignedUnit.ReadyState.enuReadyState.ReadyOk Then
+            If rdReady.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
 
@@ -281,7 +281,7 @@ Friend Class AU2x6207
             ' Each check returns the first state that is not ReadyOk, and the checks after it
             ' do not run.
             rdReady = My.Component.PreTest.CommonTasks(Resources)
-            If rdReady.ReadyState <> AssignedUnit.ReadyState.enuReadyState.ReadyOk Then
+            If rdReady.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
 
@@ -292,7 +292,7 @@ Friend Class AU2x6207
             My.Component.ApplicationManager.Activate(False)
 
             rdReady = My.Component.PreTest.GetPresentation(Resources, Paths, presentation, Resources.GetStringValue("File_DestinationName_1"))
-            If rdReady.ReadyState <> AssignedUnit.ReadyState.enuReadyState.ReadyOk Then
+            If rdReady.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
 
@@ -301,7 +301,7 @@ Friend Class AU2x6207
             End If
 
             rdReady = My.Component.PreTest.IsPresentationActive(Resources, presentation)
-            If rdReady.ReadyState <> AssignedUnit.ReadyState.enuReadyState.ReadyOk Then
+            If rdReady.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
 
@@ -310,7 +310,7 @@ Friend Class AU2x6207
             End If
 
             rdReady = My.Component.PreTest.TagOk(Resources, presentation)
-            If rdReady.ReadyState <> AssignedUnit.ReadyState.enuReadyState.ReadyOk Then
+            If rdReady.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
 
@@ -322,7 +322,7 @@ Friend Class AU2x6207
             'Vérification de la présence des diapositives.
             rdReady = My.Component.PreTest.SlidesOk(Resources, presentation, 5)
 
-            If rdReady.ReadyState <> AssignedUnit.ReadyState.enuReadyState.ReadyOk Then
+            If rdReady.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
 
@@ -333,7 +333,7 @@ Friend Class AU2x6207
             ' IsNumberparagraphOK and Test read ShapeIndex from this state, so this call must
             ' stay ahead of them.
             rdReady = My.Component.PreTest.TagShapeOk(Resources, presentation, 3, "JALRALOR2", shapeStateJALRALOR2_3, False)
-            If rdReady.ReadyState <> AssignedUnit.ReadyState.enuReadyState.ReadyOk Then
+            If rdReady.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
 
@@ -343,7 +343,7 @@ Friend Class AU2x6207
 
             ' Compares against the paragraph count recorded in InitComplete.
             rdReady = My.Component.PreTest.IsNumberparagraphOK(Resources, presentation, 3, shapeStateJALRALOR2_3.ShapeIndex, userParameters.NumberParagraph)
-            If rdReady.ReadyState <> AssignedUnit.ReadyState.enuReadyState.ReadyOk Then
+            If rdReady.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
 
 
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
@@ -355,7 +355,7 @@ Friend Class AU2x6207
             ' Uses the shapeCount and shapeLayout baselines from InitComplete. The
             ' customlayout it receives is passed straight on to CheckLayout.
             rdReady = My.Component.PreTest.IsSlideMasterOK(Resources, presentation, shapeCount, 3, 5, customlayout, shapeLayout)
-            If rdReady.ReadyState <> AssignedUnit.ReadyState.enuReadyState.ReadyOk Then
+            If rdReady.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
 
@@ -364,13 +364,13 @@ Friend Class AU2x6207
             End If
 
             rdReady = CheckLayout(Resources, presentation, customlayout)
-            If rdReady.ReadyState <> AssignedUnit.ReadyState.enuReadyState.ReadyOk Then
+            If rdReady.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rdReady
             End If
 
             rdReady = My.Component.PreTest.FinalTasks(Resources)
-            If rdReady.ReadyState <> AssignedUnit.ReadyState.enuReadyState.ReadyOk Then
+            If rdReady.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
 
@@ -427,7 +427,7 @@ Friend Class AU2x6207
 
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
 
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.ReadyOk)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.Ok)
 
             End If
 
@@ -441,7 +441,7 @@ Friend Class AU2x6207
 
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
 
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.ReadyOk)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.Ok)
 
             End If
 
@@ -453,7 +453,7 @@ Friend Class AU2x6207
                 result.Message = Resources.GetStringValue("Html_Response_G")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_G")
 
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.ReadyOk)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.Ok)
             End If
 
 
@@ -462,7 +462,7 @@ Friend Class AU2x6207
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_E")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_E")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.ReadyOk)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.Ok)
 
             End If
 
@@ -471,7 +471,7 @@ Friend Class AU2x6207
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.ReadyOk)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.Ok)
 
             End If
 
@@ -480,7 +480,7 @@ Friend Class AU2x6207
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_D")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.ReadyOk)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.Ok)
 
             End If
 
@@ -491,7 +491,7 @@ Friend Class AU2x6207
 
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
 
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.ReadyOk)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.Ok)
             End If
 
             'Test si l'espacement avant de l'ensemble des paragraphes est égal à 6 pts.
@@ -501,7 +501,7 @@ Friend Class AU2x6207
 
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_F")
 
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.ReadyOk)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.Ok)
 
             End If
 
@@ -534,7 +534,7 @@ Friend Class AU2x6207
 
         Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
 
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.ReadyOk)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.Ok)
 
     End Function
 
@@ -549,14 +549,14 @@ Friend Class AU2x6207
 
             Dim rdReady As AssignedUnit.ReadyState
             rdReady = My.Component.TestComplete.CommonTasks(Resources)
-            If rdReady.ReadyState <> AssignedUnit.ReadyState.enuReadyState.ReadyOk Then
+            If rdReady.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 ' On a fatal error, files in the working and template folders are closed
                 ' before the application settings are restored. Presentation settings are not
                 ' restored on this path.
-                If rdReady.ReadyState = AssignedUnit.ReadyState.enuReadyState.ReadyFatalError Then
+                If rdReady.ReadyState = AssignedUnit.ReadyState.enuReadyState.Ko Then
 
                     Dim readyState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If readyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.ReadyOk Then
+                    If readyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
 
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
 
@@ -577,7 +577,7 @@ Friend Class AU2x6207
             My.Component.TestComplete.CloseWorkingFile(Resources, 1)
 
             rdReady = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If rdReady.ReadyState <> AssignedUnit.ReadyState.enuReadyState.ReadyOk Then
+            If rdReady.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
 
@@ -590,7 +590,7 @@ Friend Class AU2x6207
 
 
             rdReady = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-            If rdReady.ReadyState <> AssignedUnit.ReadyState.enuReadyState.ReadyOk Then
+            If rdReady.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
 
@@ -600,7 +600,7 @@ Friend Class AU2x6207
             My.Component.TestComplete.QuitAppForHiddenPresentation()
 
             rdReady = My.Component.TestComplete.FinalTasks(Resources, Paths)
-            If rdReady.ReadyState <> AssignedUnit.ReadyState.enuReadyState.ReadyOk Then
+            If rdReady.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
 
@@ -665,14 +665,14 @@ Friend Class AU2x6207
             If Not (customLayout.Shapes(2).TextFrame.TextRange.Paragraphs(2).ParagraphFormat.SpaceBefore = 10) Or Not (presentation.SlideMaster.TextStyles(PPT.PpTextStyleType.ppBodyStyle).TextFrame.TextRange.Paragraphs(2).ParagraphFormat.SpaceBefore = 10) Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "CheckLayout", "ShowDialogAndStartAgain")
 
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.ReadyShowDialogAndStartAgain, messageBoxContent)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.ShowDialogAndStartAgain, messageBoxContent)
 
             Else
 
                 Tracehelp.FinTrace(Me.GetType.ToString, "CheckLayout", "OK")
 
                 ' The same warning content is attached on success too.
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.ReadyOk, messageBoxContent)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.Ok, messageBoxContent)
 
             End If
         Catch bex As WindowsApplicationException

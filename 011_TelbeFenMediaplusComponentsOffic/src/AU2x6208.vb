@@ -64,7 +64,7 @@ Friend Class AU2x6208
             Dim objReadyState As AssignedUnit.ReadyState = My.Component.PreInit.isApplicationInstalled(Resources)
             ' Each check that does not answer readyYES ends the phase with that state.
             ' MyBase.PreInit is reached only when every check passes.
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.readyYES Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return objReadyState
             End If
@@ -73,7 +73,7 @@ Friend Class AU2x6208
             objReadyState = My.Component.PreInit.IsDialogBoxClosed(Resources)
             ' This check runs after the installation check, so a missing application is reported
             ' before an open dialog box.
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.readyYES Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return objReadyState
             End If
@@ -86,7 +86,7 @@ Friend Class AU2x6208
 
             'Traitement final
             objReadyState = My.Component.PreInit.FinalTasks(Resources)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.readyYES Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return objReadyState
             End If
@@ -117,7 +117,7 @@ Friend Class AU2x6208
             Dim objreadyState As AssignedUnit.ReadyState = My.Component.Init.CommonTasks(Resources, Paths)
             ' When the common tasks fail, nothing is copied or opened and the state is returned as
             ' is.
-            If objreadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.readyYES Then
+            If objreadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Init")
                 Return objreadyState
             End If
@@ -200,7 +200,7 @@ Friend Class AU2x6208
             Dim objReadyState As AssignedUnit.ReadyState = My.Component.InitComplete.FinalTasks(Resources, Paths)
             ' The presentation has already been saved before this check, so a failing state here
             ' leaves the prepared file on disk.
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.readyYES Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return objReadyState
             End If
@@ -227,7 +227,7 @@ Friend Class AU2x6208
             Dim objReadyState As AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks(Resources)
             ' Every PreTest check runs in order, and the first state that is not readyYES stops
             ' the phase. The test only runs on a presentation that passed them all.
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.readyYES Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return objReadyState
             End If
@@ -239,35 +239,35 @@ Friend Class AU2x6208
             objReadyState = My.Component.PreTest.GetPresentation(Resources, Paths, Me.presentation, Resources.GetStringValue("File_DestinationName_1"))
             ' If the presentation cannot be retrieved, the later checks never see a stale or
             ' missing reference.
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.readyYES Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return objReadyState
             End If
 
             'Présentation active
             objReadyState = My.Component.PreTest.IsPresentationActive(Resources, Me.presentation)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.readyYES Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return objReadyState
             End If
 
             'Tag ok
             objReadyState = My.Component.PreTest.TagOk(Resources, presentation)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.readyYES Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return objReadyState
             End If
 
             'Diapositives ok
             objReadyState = My.Component.PreTest.SlidesOk(Resources, presentation, 5)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.readyYES Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return objReadyState
             End If
 
             'Traitement final
             objReadyState = My.Component.PreTest.FinalTasks(Resources)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.readyYES Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return objReadyState
             End If
@@ -305,7 +305,7 @@ Friend Class AU2x6208
                 AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
                 ' This returns before the final trace, so the trace records Html_Response_A
                 ' instead of Ok.
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.readyYES)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             Else
                 ' The pressed state of the same ruler command that was hidden during InitComplete
                 ' is the only criterion, so the score is either 0 or 100.
@@ -324,7 +324,7 @@ Friend Class AU2x6208
             Throw objException
         End Try
         AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.readyYES)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
     #End Region
@@ -341,13 +341,13 @@ Friend Class AU2x6208
             'Tâches communes à toutes les testcomplete
             Dim objReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Resources)
             ' The common tasks decide whether the normal cleanup below runs at all.
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.readyYES Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only readyNO closes the files left in the working and template folders. If that
                 ' closing fails, its state is returned at once and the application settings are
                 ' not restored.
-                If objReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.readyNO Then
+                If objReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim objReadyState2 As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If objReadyState2.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.readyYES Then
+                    If objReadyState2.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return objReadyState2
                     End If
@@ -369,7 +369,7 @@ Friend Class AU2x6208
             objReadyState = My.Component.TestComplete.CloseOtherFiles(Resources)
             ' If closing the other files fails, the application settings are not restored and the
             ' remaining files stay open.
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.readyYES Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return objReadyState
             End If
@@ -381,7 +381,7 @@ Friend Class AU2x6208
             objReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
             ' The remaining files are closed after the application settings are restored, and the
             ' application quits only if this succeeds.
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.readyYES Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return objReadyState
             End If
@@ -392,7 +392,7 @@ Friend Class AU2x6208
             'Traitement final
             objReadyState = My.Component.TestComplete.FinalTasks(Resources, Paths)
             ' MyBase.TestComplete is reached only when the final tasks answer readyYES.
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.readyYES Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return objReadyState
             End If

@@ -75,7 +75,7 @@ Class AU2x6209
 			'PowerPoint est-il installé ?
 			Dim newReadyState As AssignedUnit.ReadyState
 			newReadyState = My.Component.PreInit.isApplicationInstalled(Me.Resources)
-			If newReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If newReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(Me.GetType.ToString(), "PreInit")
 				Return newReadyState
 			End If
@@ -83,7 +83,7 @@ Class AU2x6209
 
 			' Une fenêtre de dialogue est-elle ouverte ?
 			newReadyState = My.Component.PreInit.IsDialogBoxClosed(Me.Resources)
-			If newReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If newReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(Me.GetType.ToString(), "PreInit")
 				Return newReadyState
 			End If
@@ -102,7 +102,7 @@ Class AU2x6209
 			' The application settings are already saved at this point, so userParameters is
 			' set even when FinalTasks returns a non-Ready state and TestComplete has
 			' something to restore.
-			If newReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If newReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(Me.GetType.ToString(), "PreInit")
 				Return newReadyState
 			End If
@@ -133,7 +133,7 @@ Class AU2x6209
 
 			'Tâches imperatives propres à toutes les unités (partie commune)
 			newReadyState = My.Component.Init.CommonTasks(Resources, Paths)
-			If newReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If newReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(Me.GetType.ToString(), "Init")
 				Return newReadyState
 			End If
@@ -142,7 +142,7 @@ Class AU2x6209
 			'Copie des fichiers sources
 			folderInfos = New FolderInfos()
 			folderInfos.SourceFolder = Paths.SourceFilePath
-			folderInfos.DestinationFolder = Me.Paths.WorkingPath(Me.Resources)
+			folderInfos.DestinationFolder = Me.Paths.WorkingFolder(Me.Resources)
 
 			fileInfos = New FileInfos(CType(Me.Resources, V1.ResourceManager).GetStringValue("File_SourceName_1"), CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
 			folderInfos.FileInfosList.Add(fileInfos)
@@ -258,7 +258,7 @@ Class AU2x6209
 
 			'Tâches imperatives propres à toutes les unités (partie propre à chaque unité)
 			newReadyState = My.Component.InitComplete.FinalTasks(Resources, Paths)
-			If newReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If newReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(Me.GetType.ToString(), "InitComplete")
 				Return newReadyState
 			End If
@@ -292,7 +292,7 @@ Class AU2x6209
 
 			'Tâches imperatives propres à toutes les unités (partie commune)
 			newReadyState = My.Component.PreTest.CommonTasks(Resources)
-			If newReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If newReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
 				Return newReadyState
 			End If
@@ -304,7 +304,7 @@ Class AU2x6209
 
 			'Récupération de la présentation
 			newReadyState = My.Component.PreTest.GetPresentation(Resources, Paths, presentation, CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
-			If newReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If newReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
 				Return newReadyState
 			End If
@@ -312,7 +312,7 @@ Class AU2x6209
 
 			'Vérifie qu'au moins une présentation est active dans l'appli 
 			newReadyState = My.Component.PreTest.IsPresentationActive(Resources, presentation)
-			If newReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If newReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
 				Return newReadyState
 			End If
@@ -320,7 +320,7 @@ Class AU2x6209
 
 			'CONDITION : contrôle de la présence du Tag JALRALOR1
 			newReadyState = My.Component.PreTest.TagOk(Resources, presentation)
-			If newReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If newReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
 				Return newReadyState
 			End If
@@ -328,7 +328,7 @@ Class AU2x6209
 
 			'Vérifie si toutes les diapositives de la présentation ont été finalisées
 			newReadyState = My.Component.PreTest.SlidesOk(Resources, presentation, 5)
-			If newReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If newReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
 				Return newReadyState
 			End If
@@ -337,7 +337,7 @@ Class AU2x6209
 			'CONDITION : contrôle de la présence du Tag JALRALOR2
 			'Application du Tag JALRALOR2, si tag présent (True = Application du tag autorisize dans PreTestOk)
 			newReadyState = My.Component.PreTest.TagShapeOk(Resources, presentation, 3, "JALRALOR2", shapeStateJALRALOR2, False)
-			If newReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If newReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
 				Return newReadyState
 			End If
@@ -350,7 +350,7 @@ Class AU2x6209
 			3, _
 			shapeStateJALRALOR2.ShapeIndex, _
 			userParameters.NumberParagraph)
-			If newReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If newReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
 				Return newReadyState
 			End If
@@ -358,7 +358,7 @@ Class AU2x6209
 
 			'Contrôle du masque des diapositives
 			newReadyState = My.Component.PreTest.IsSlideMasterOK(CType(Me.Resources, V1.ResourceManager), presentation, shapeCount, 3, 5, customLayout, shapeLayout)
-			If newReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If newReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
 				Return newReadyState
 			End If
@@ -366,10 +366,10 @@ Class AU2x6209
 
 			'Contrôle du retrait
 			'***************************************************************************************************************
-			newReadyState = Me.IsIndentLevelModified(CType(Me.Resources, ResourceManager), presentation, customLayout)
+			newReadyState = Me.IsIndentLevelModified(CType(Me.Resources, Base.V1.ResourceManager), presentation, customLayout)
 			' Editing the layout ruler leads to a warning and a retry rather than to a failed
 			' attempt.
-			If newReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If newReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
 				Return newReadyState
 			End If
@@ -377,7 +377,7 @@ Class AU2x6209
 
 			'Tâches imperatives propres à toutes les unités (partie propre à chaque unité)
 			newReadyState = My.Component.PreTest.FinalTasks(Resources)
-			If newReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If newReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
 				Return newReadyState
 			End If
@@ -406,7 +406,7 @@ Class AU2x6209
 	Public Overrides Function Test(ByRef result As Interfaces.AssignedUnit.Result) As AssignedUnit.ReadyState
 		Tracehelp.DebutTrace(Me.GetType.ToString(), "Test")
 		result = New Interfaces.AssignedUnit.Result
-		Dim textFrame2 As TextFrame2 = Nothing
+		Dim textFrame2 As Microsoft.Office.Interop.PowerPoint.TextFrame2 = Nothing
 		Try
 			Dim leftValueMin, firstValueMin, leftValueMax, firstValueMax As Double
 
@@ -441,7 +441,7 @@ Class AU2x6209
 					result.Score = 0
 					result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_D")
 					Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_D")
-					Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+					Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 				End If
 			Next
 			'==============================================================================================================
@@ -459,7 +459,7 @@ Class AU2x6209
 					result.Score = 0
 					result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_A")
 					Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_A")
-					Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+					Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 				End If
 
 			Next
@@ -477,7 +477,7 @@ Class AU2x6209
 						result.Score = 0
 						result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_B")
 						Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_B")
-						Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+						Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 					End If
 
 				End If
@@ -495,7 +495,7 @@ Class AU2x6209
 					result.Score = 0
 					result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_C")
 					Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_C")
-					Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+					Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 				End If
 
 			Next
@@ -518,7 +518,7 @@ Class AU2x6209
 			textFrame2 = Nothing
 		End Try
 		Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Ok")
-		Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+		Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 	End Function
 
 	''' <summary>
@@ -532,11 +532,11 @@ Class AU2x6209
 
 			'Tâches imperatives propres à toutes les unités (partie commune)
 			newReadyState = My.Component.TestComplete.CommonTasks(Resources)
-			If newReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If newReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				'Fermer tous les fichiers ouverts          
-				If newReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.FatalError Then
-					Dim readyState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingPath(Resources), Me.Paths.TemplateFolder(Resources), Resources)
-					If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+				If newReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+					Dim readyState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Resources), Me.Paths.TemplateFolder(Resources), Resources)
+					If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 						Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
 						Return readyState
 					End If
@@ -564,7 +564,7 @@ Class AU2x6209
 				' Presentation settings are restored and the working file closed before this
 				' point. Application settings are restored only after the other files have
 				' closed.
-				If newReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+				If newReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 					Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
 					Return newReadyState
 				End If
@@ -575,8 +575,8 @@ Class AU2x6209
 				'-----------------------------------------------------------
 
 				'Fermer tous les fichiers ouverts          
-				newReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingPath(Resources), Me.Paths.TemplateFolder(Resources), Resources)
-				If newReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+				newReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Resources), Me.Paths.TemplateFolder(Resources), Resources)
+				If newReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 					Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
 					Return newReadyState
 				End If
@@ -588,7 +588,7 @@ Class AU2x6209
 
 				'Tâches imperatives propres à toutes les unités (partie propre à chaque unité)
 				newReadyState = My.Component.TestComplete.FinalTasks(Resources, Paths)
-				If newReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+				If newReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 					Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
 					Return newReadyState
 				End If
@@ -621,7 +621,7 @@ Class AU2x6209
 
 	'***************************************************************************************************************
 	' Vérifie si le retrait du texte a été modifé l'utilisateur
-	Private Function IsIndentLevelModified(ByVal resources As ResourceManager, ByVal presentation As Presentation, ByVal customLayout As CustomLayout) As AssignedUnit.ReadyState
+	Private Function IsIndentLevelModified(ByVal resources As Base.V1.ResourceManager, ByVal presentation As Presentation, ByVal customLayout As CustomLayout) As AssignedUnit.ReadyState
 		Dim mbContent As New MessageBoxContent
 		Tracehelp.DebutTrace(Me.GetType.ToString(), "IsIndentLevelModified")
 		Dim selectNamesLayoutLevel3 As Boolean = False
@@ -660,7 +660,7 @@ Class AU2x6209
 			End If
 			'==============================================================================================================
 			Tracehelp.FinTrace(Me.GetType.ToString(), "IsIndentLevelModified", "Ok")
-			Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+			Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 		Catch ex As Exceptions.WindowsApplicationException
 			Tracehelp.FinTrace(Me.GetType.ToString(), "IsIndentLevelModified")
 			Throw

@@ -98,7 +98,7 @@ Inherits AssignedUnitModel
 
             'Arrêt du traitement de la pré-initialisation si le composant Microsoft Office Powerpoint  n'est pas installé
             result = My.Component.PreInit.isApplicationInstalled(Me.Resources)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 'Traitement de retour
                 Return result
@@ -106,7 +106,7 @@ Inherits AssignedUnitModel
 
             'Arrêt du traitement de la pré-initialisation si la messageBox 'Accessibilité' de la classe de base "AssignedUnitRunner" est ouverte
             result = My.Component.PreInit.IsDialogBoxClosed(Me.Resources)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 'Traitement de retour
                 Return result
@@ -120,7 +120,7 @@ Inherits AssignedUnitModel
 
             'Arrêt du traitement de la pré-initialisation si l'application est en cours d'exécution
             result = My.Component.PreInit.FinalTasks(Me.Resources)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 'Traitement de retour
                 Return result
@@ -151,7 +151,7 @@ Inherits AssignedUnitModel
         Try
             'Arrêt du traitement de l'initialisation si la messageBox 'Accessibilité' de la classe de base "AssignedUnitRunner" est ouverte
             Dim result As AssignedUnit.ReadyState = My.Component.Init.CommonTasks(Me.Resources, Me.Paths)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Init")
                 'Traitement de retour
                 Return result
@@ -251,7 +251,7 @@ Inherits AssignedUnitModel
 
             'Appel de la méthode FinalTasks contenu dans la class InitComplete
             Dim result As AssignedUnit.ReadyState = My.Component.InitComplete.FinalTasks(Me.Resources, Me.Paths)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return result
             End If
@@ -279,7 +279,7 @@ Inherits AssignedUnitModel
         Try
             'Arrêt du traitement du pré-test si la boîte de dialogue 'Accessibilité' de la classe de base "AssignedUnitRunner" est ouverte
             Dim result As AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks(Me.Resources)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return result
             End If
@@ -290,111 +290,111 @@ Inherits AssignedUnitModel
 
             'Arrêter le traitement de la vérification si le fichier actif n'est pas le mÉme que celui du paramétrageur
             result = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, Me.presentation, Me.Resources.GetStringValue("File_DestinationName_1"))
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return result
             End If
 
             'Arrêter le traitement du PreTest si aucun document n'a le focus
             result = My.Component.PreTest.IsPresentationActive(Me.Resources, Me.presentation)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return result
             End If
 
             'Vérification de tag
             result = My.Component.PreTest.TagOk(Me.Resources, Me.presentation)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return result
             End If
 
             'Arrêter le traitement si toutes les slides n'existent pas 
             result = My.Component.PreTest.SlidesOk(Me.Resources, Me.presentation, 5)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return result
             End If
 
             'Arrêter le traitement si la zone 3 n'est pas présente
             result = My.Component.PreTest.TagShapeOk(Me.Resources, Me.presentation, 3, "JALRALOR2", Me.shapeStateJALRALOR2_3, False)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return result
             End If
 
             'Arrêter le traitement si la zone 4 n'est pas présente
             result = My.Component.PreTest.TagShapeOk(Me.Resources, Me.presentation, 4, "JALRALOR2", Me.shapeStateJALRALOR2_4, False)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return result
             End If
 
             'Arrêter le traitement si la zone 5 n'est pas présente
             result = My.Component.PreTest.TagShapeOk(Me.Resources, Me.presentation, 5, "JALRALOR2", Me.shapeStateJALRALOR2_5, False)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return result
             End If
 
             'Arrêter le traitement si le nombre de paragraphes est modifiés dans la slide3
             result = My.Component.PreTest.IsNumberparagraphOK(Me.Resources, Me.presentation, 3, Me.shapeStateJALRALOR2_3.ShapeIndex, Me.numberParagraph3)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return result
             End If
 
             'Arrêter le traitement si le nombre de paragraphes est modifiés dans la slide4
             result = My.Component.PreTest.IsNumberparagraphOK(Me.Resources, Me.presentation, 4, Me.shapeStateJALRALOR2_4.ShapeIndex, Me.numberParagraph4)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return result
             End If
 
             'Arrêter le traitement si le nombre de paragraphes est modifiés dans la slide5
             result = My.Component.PreTest.IsNumberparagraphOK(Me.Resources, Me.presentation, 5, Me.shapeStateJALRALOR2_5.ShapeIndex, Me.numberParagraph5)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return result
             End If
 
             'Arrêter le traitement si le mot est modifiés dans la slide3
             result = My.Component.PreTest.IsWordOK(Me.Resources, Me.presentation, 3, 2, 3, "1960", Me.wordPos1)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return result
             End If
 
             'Arrêter le traitement si le mot est modifiés dans la slide4
             result = My.Component.PreTest.IsWordOK(Me.Resources, Me.presentation, 4, 2, 3, "1960", Me.wordPos2)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return result
             End If
 
             'Arrêter le traitement si le mot est modifiés dans la slide5
             result = My.Component.PreTest.IsWordOK(Me.Resources, Me.presentation, 5, 2, 3, "1927", Me.wordPos3)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return result
             End If
 
             'Arrêter le traitement si le master du presentation n'est pas bon
             result = My.Component.PreTest.IsSlideMasterOK(Me.Resources, Me.presentation, Me.shapeCount, 3, 5, Me.customLayout, Me.shapeLayout)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return result
             End If
 
             'Vérification du masque de la présentation sur la diapositive 3
             result = Me.CheckMask(Me.Resources, Me.presentation, Me.customLayout)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return result
             End If
             'Appel de la méthode FinalTasks contenu dans la class PreTest
             result = My.Component.PreTest.FinalTasks(Me.Resources)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 'traitement de retour
                 Return result
@@ -439,7 +439,7 @@ Inherits AssignedUnitModel
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_A")
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_A")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'Récupère la diapositive 4 du présentation
@@ -450,7 +450,7 @@ Inherits AssignedUnitModel
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_B")
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'Récupère la diapositive 5 du présentation
@@ -459,7 +459,7 @@ Inherits AssignedUnitModel
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_C")
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Reached only when slide 3 matches the expected format and slides 4 and 5 match slide
@@ -483,7 +483,7 @@ Inherits AssignedUnitModel
         End Try
 
         Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 #End Region
 
@@ -498,12 +498,12 @@ Inherits AssignedUnitModel
             ' On a non-Ready result, files are closed only when it is CheckFailed. The application
             ' parameters are restored either way. RestoreParamPresentation is skipped on this
             ' path, and the original result is returned unless closing the files itself fails.
-            If Not readystate.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not readystate.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Arrêter le traitement si un des paramétres de la présentation n'est pas vérifiés
-                If readystate.ReadyState = AssignedUnit.ReadyState.EnuReadyState.CheckFailed Then
+                If readystate.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     'Ferme tous les fichiers des dossiers de stockage
                     Dim ReadyState2 As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-                    If Not ReadyState2.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                    If Not ReadyState2.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return ReadyState2
                     End If
@@ -522,7 +522,7 @@ Inherits AssignedUnitModel
 
             'Fermer les fichiers ouvert par l'appreneants
             readystate = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If Not readystate.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not readystate.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return readystate
             End If
@@ -532,7 +532,7 @@ Inherits AssignedUnitModel
 
             'Ferme tous les fichiers des dossiers de stockage
             readystate = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-            If Not readystate.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not readystate.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return readystate
             End If
@@ -542,7 +542,7 @@ Inherits AssignedUnitModel
 
             'Appel de la méthode FinalTasks contenu dans la class TestComplete
             readystate = My.Component.TestComplete.FinalTasks(Me.Resources, Me.Paths)
-            If Not readystate.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not readystate.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return readystate
             End If
@@ -642,7 +642,7 @@ Inherits AssignedUnitModel
             Throw bae
         End Try
         Tracehelp.FinTrace(Me.GetType().ToString(), "CheckMask", "OK")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready, messageBoxContent)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok, messageBoxContent)
     End Function
 #End Region
 

@@ -26,14 +26,14 @@ Friend Class AU2x6212
     Dim textParagraph2 As String
     Dim textParagraph3 As String
     Dim textParagraph4 As String
-    Private textFrame As PowerPoint.TextFrame2 = Nothing
+    Private textFrame As Microsoft.Office.Interop.PowerPoint.TextFrame2 = Nothing
     ''' <summary>
     ''' 1-based word index in shape 2's text. It stays 0 until InitComplete sets it.
     ''' </summary>
     Private wordPosition As Integer = 0
     Private shapeStateJALRALOR1 As ShapeState
     Private shapeStateJALRALOR2 As ShapeState
-    Private presentation As PowerPoint.Presentation = Nothing
+    Private presentation As Microsoft.Office.Interop.PowerPoint.Presentation = Nothing
 
 #End Region
 
@@ -82,14 +82,14 @@ Friend Class AU2x6212
             ' Each check returns its own non-success state as it is, closing the trace first.
             ' Later setup steps do not run when the application is missing or a dialog box is
             ' open.
-            If isApp.ReadyState <> EnuReadyState.Success Then
+            If isApp.ReadyState <> EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return isApp
             End If
 
             ' '' Vérification qu'aucune boîte de dialogue ne soit ouverte.
             isDialog = My.Component.PreInit.IsDialogBoxClosed(Resources)
-            If isDialog.ReadyState <> EnuReadyState.Success Then
+            If isDialog.ReadyState <> EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return isDialog
             End If
@@ -101,7 +101,7 @@ Friend Class AU2x6212
             ' TestComplete can put them back.
             m_userParameters = My.Component.PreInit.SaveParamApplication(Resources)
             isDialog = My.Component.PreInit.FinalTasks(Resources)
-            If isDialog.ReadyState <> EnuReadyState.Success Then
+            If isDialog.ReadyState <> EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return isDialog
             End If
@@ -147,7 +147,7 @@ Friend Class AU2x6212
         Try
             'Init
             result = My.Component.Init.CommonTasks(Resources, Paths)
-            If result.ReadyState <> EnuReadyState.Success Then
+            If result.ReadyState <> EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "Init")
                 Return result
             End If
@@ -169,7 +169,7 @@ Friend Class AU2x6212
             ' The window is maximized only when Open returned a presentation.
             If Not presentation Is Nothing Then
                 'Passage de la fenêtre en plein écran
-                My.Component.ApplicationManager.Application.ActiveWindow.WindowState = PowerPoint.PpWindowState.ppWindowMaximized
+                My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Microsoft.Office.Interop.PowerPoint.PpWindowState.ppWindowMaximized
             End If
 
             My.Component.Init.SaveParamPresentation(m_userParameters)
@@ -217,7 +217,7 @@ Friend Class AU2x6212
         Try
             My.Component.InitComplete.CommonTasks(presentation)
             ' Passage en mode Normal
-            My.Component.ApplicationManager.Application.ActiveWindow.ViewType = PowerPoint.PpViewType.ppViewNormal
+            My.Component.ApplicationManager.Application.ActiveWindow.ViewType = Microsoft.Office.Interop.PowerPoint.PpViewType.ppViewNormal
             ' Tag container
             My.Component.InitComplete.TagShapes(presentation, 2, False)
             ' Déselection de tous les objets sélectionnés
@@ -259,7 +259,7 @@ Friend Class AU2x6212
 
 
             result = My.Component.InitComplete.FinalTasks(Resources, Paths)
-            If result.ReadyState <> EnuReadyState.Success Then
+            If result.ReadyState <> EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "InitComplete")
                 Return result
             End If
@@ -309,7 +309,7 @@ Friend Class AU2x6212
             'PreTest 
 
             result = My.Component.PreTest.CommonTasks(Resources)
-            If result.ReadyState <> EnuReadyState.Success Then
+            If result.ReadyState <> EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return result
             End If
@@ -317,27 +317,27 @@ Friend Class AU2x6212
             My.Component.ApplicationManager.Activate(False)
 
             result = My.Component.PreTest.GetPresentation(Resources, Paths, presentation, Resources.GetStringValue("File_DestinationName_1"))
-            If result.ReadyState <> EnuReadyState.Success Then
+            If result.ReadyState <> EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return result
             End If
 
             result = My.Component.PreTest.IsPresentationActive(Resources, presentation)
-            If result.ReadyState <> EnuReadyState.Success Then
+            If result.ReadyState <> EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return result
             End If
 
             ' Vérification du Tag (container)
             result = My.Component.PreTest.TagOk(Resources, presentation)
-            If result.ReadyState <> EnuReadyState.Success Then
+            If result.ReadyState <> EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return result
             End If
 
             ' Vérification du nombre de diapositives
             result = My.Component.PreTest.SlidesOk(Resources, presentation, 5)
-            If result.ReadyState <> EnuReadyState.Success Then
+            If result.ReadyState <> EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return result
             End If
@@ -345,7 +345,7 @@ Friend Class AU2x6212
             ' Test and the paragraph count check below read shapeStateJALRALOR2.ShapeIndex
             ' after this call, so this check must stay ahead of them.
             result = My.Component.PreTest.TagShapeOk(Resources, presentation, 2, "JALRALOR2", shapeStateJALRALOR2, False)
-            If result.ReadyState <> EnuReadyState.Success Then
+            If result.ReadyState <> EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return result
             End If
@@ -353,21 +353,21 @@ Friend Class AU2x6212
             ' Returns early if the learner added or removed paragraphs. Test then never sees a
             ' shape with a different paragraph count from the start.
             result = My.Component.PreTest.IsNumberparagraphOK(Resources, presentation, 2, shapeStateJALRALOR2.ShapeIndex, m_userParameters.NumberParagraph)
-            If result.ReadyState <> EnuReadyState.Success Then
+            If result.ReadyState <> EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return result
             End If
 
             ' Verification des mot groupés dans paragraphe "avec la touche"
             result = My.Component.PreTest.MoreWordsOK(Resources, presentation, 2, 2, Resources.GetStringValue("Var_GroupWord"), CInt(Resources.GetStringValue("Var_NumberWordInGroup")))
-            If result.ReadyState <> EnuReadyState.Success Then
+            If result.ReadyState <> EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return result
             End If
 
             ' Taches finales
             result = My.Component.PreTest.FinalTasks(Resources)
-            If result.ReadyState <> EnuReadyState.Success Then
+            If result.ReadyState <> EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return result
             End If
@@ -431,19 +431,19 @@ Friend Class AU2x6212
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_A")
                 Tracehelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_A")
-                Return New ReadyState(EnuReadyState.Success)
+                Return New ReadyState(EnuReadyState.Ok)
             End If
 
             ' The window must be in Normal view and the outline view button must be pressed.
             ' InitComplete switches the window to Normal view, so the learner still has to
             ' turn the outline view on. Both parts are always evaluated because And does not
             ' short-circuit. Either failing gives the same response A as slide show mode.
-            If Not (presentation.Windows(1).ViewType = PowerPoint.PpViewType.ppViewNormal And My.Component.ApplicationManager.Application.CommandBars.GetPressedMso("ViewOutlineViewPowerPoint")) Then
+            If Not (presentation.Windows(1).ViewType = Microsoft.Office.Interop.PowerPoint.PpViewType.ppViewNormal And My.Component.ApplicationManager.Application.CommandBars.GetPressedMso("ViewOutlineViewPowerPoint")) Then
                 ' vrification du mode d'affichage
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_A")
                 Tracehelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_A")
-                Return New ReadyState(EnuReadyState.Success)
+                Return New ReadyState(EnuReadyState.Ok)
             End If
             paragraphModif = CheckParagraphs(presentation, shapeStateJALRALOR2.ShapeIndex)
             ' Response D covers reordering only. If the text was also changed, grading goes on
@@ -452,7 +452,7 @@ Friend Class AU2x6212
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_D")
                 Tracehelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_D")
-                Return New ReadyState(EnuReadyState.Success)
+                Return New ReadyState(EnuReadyState.Ok)
             End If
 
             ' Paragraph 4 must be at indent level 2. This is checked before paragraphs 1 to 3,
@@ -461,7 +461,7 @@ Friend Class AU2x6212
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 Tracehelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_B")
-                Return New ReadyState(EnuReadyState.Success)
+                Return New ReadyState(EnuReadyState.Ok)
             End If
 
             ' Expected levels are 1, 2 and 2 for paragraphs 1 to 3. Any mismatch gives
@@ -472,7 +472,7 @@ Friend Class AU2x6212
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_C")
                 Tracehelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_C")
-                Return New ReadyState(EnuReadyState.Success)
+                Return New ReadyState(EnuReadyState.Ok)
             End If
 
 
@@ -483,7 +483,7 @@ Friend Class AU2x6212
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_E")
                 Tracehelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_E")
-                Return New ReadyState(EnuReadyState.Success)
+                Return New ReadyState(EnuReadyState.Ok)
             Else
                 result.Score = 100
                 result.Message = Resources.HtmlWellDone
@@ -505,7 +505,7 @@ Friend Class AU2x6212
 
         End Try
         Tracehelp.FinTrace(Me.GetType().ToString, "Test", "Ok")
-        Return New ReadyState(EnuReadyState.Success)
+        Return New ReadyState(EnuReadyState.Ok)
 
 
     End Function
@@ -519,7 +519,7 @@ Friend Class AU2x6212
     ''' of paragraph 1 gives ModifTextCount = 1. Both sides are lowercased, so a change of case
     ''' alone is not counted.
     ''' </summary>
-    Private Function CheckParagraphs(presentation As PowerPoint.Presentation, shapeIndexJALRALOR2 As Integer) As ParagraphModification
+    Private Function CheckParagraphs(presentation As Microsoft.Office.Interop.PowerPoint.Presentation, shapeIndexJALRALOR2 As Integer) As ParagraphModification
         Dim modification As New ParagraphModification
 
         Tracehelp.DebutTrace(Me.GetType().ToString, "CheckParagraphs")
@@ -607,14 +607,14 @@ Friend Class AU2x6212
             'TestComplete
 
             result = My.Component.TestComplete.CommonTasks(Resources)
-            If result.ReadyState <> EnuReadyState.Success Then
+            If result.ReadyState <> EnuReadyState.Ok Then
                 ' Failure means files are still open, so everything in the working and
                 ' template folders is closed before the settings are restored. Other
                 ' non-success states skip the closing but still restore the application
                 ' settings.
-                If result.ReadyState = EnuReadyState.Failure Then ' Il reste des fichiers
+                If result.ReadyState = EnuReadyState.Ko Then ' Il reste des fichiers
                     Dim closeResult As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If closeResult.ReadyState <> EnuReadyState.Success Then
+                    If closeResult.ReadyState <> EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
                         Return closeResult
                     End If
@@ -630,7 +630,7 @@ Friend Class AU2x6212
             My.Component.TestComplete.CloseWorkingFile(Resources, 1)
 
             result = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If result.ReadyState <> EnuReadyState.Success Then
+            If result.ReadyState <> EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return result
             End If
@@ -639,7 +639,7 @@ Friend Class AU2x6212
             ' emptied and the application is quit.
             My.Component.TestComplete.RestoreParamApplication(m_userParameters)
             result = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-            If result.ReadyState <> EnuReadyState.Success Then
+            If result.ReadyState <> EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return result
             End If
@@ -647,7 +647,7 @@ Friend Class AU2x6212
             My.Component.TestComplete.QuitAppForHiddenPresentation()
 
             result = My.Component.TestComplete.FinalTasks(Resources, Paths)
-            If result.ReadyState <> EnuReadyState.Success Then
+            If result.ReadyState <> EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return result
             End If

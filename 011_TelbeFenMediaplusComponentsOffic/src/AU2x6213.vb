@@ -23,7 +23,7 @@ Friend Class AU2x6213
 	''' first or the settings cannot be restored.
 	''' </summary>
 	Private userParameters As Tools.UserParameters
-	Private presentation As PowerPoint.Presentation = Nothing
+	Private presentation As Microsoft.Office.Interop.PowerPoint.Presentation = Nothing
 
 	Public Overrides ReadOnly Property Guid As System.Guid
 		Get
@@ -52,12 +52,12 @@ Friend Class AU2x6213
 			Dim tmpRead As AssignedUnit.ReadyState = My.Component.PreInit.isApplicationInstalled(Me.Resources)
 			' Each check that does not return YES ends the stage with that state, and
 			' MyBase.PreInit is reached only when all of them pass.
-			If tmpRead.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.YES Then
+			If tmpRead.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
 				Return tmpRead
 			End If
 			tmpRead = My.Component.PreInit.IsDialogBoxClosed(Me.Resources)
-			If tmpRead.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.YES Then
+			If tmpRead.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
 				Return tmpRead
 			End If
@@ -67,7 +67,7 @@ Friend Class AU2x6213
 			userParameters = My.Component.PreInit.SaveParamApplication(Me.Resources)
 			'-- Taches de fin de page
 			tmpRead = My.Component.PreInit.FinalTasks(Me.Resources)
-			If tmpRead.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.YES Then
+			If tmpRead.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
 				Return tmpRead
 			End If
@@ -92,7 +92,7 @@ Friend Class AU2x6213
 		Try
 			'-- Tâches communes
 			Dim tmpRead As AssignedUnit.ReadyState = My.Component.Init.CommonTasks(Me.Resources, Me.Paths)
-			If tmpRead.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.YES Then
+			If tmpRead.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Init")
 				Return tmpRead
 			End If
@@ -113,7 +113,7 @@ Friend Class AU2x6213
 			Me.presentation = My.Component.ApplicationManager.Application.Presentations.Open(Paths.WorkingFile(Me.Resources, Resources.GetStringValue("File_DestinationName_1")), MsoTriState.msoFalse, MsoTriState.msoFalse, MsoTriState.msoTrue)
 			' The window is maximized only when the open call returned a presentation.
 			If Not Me.presentation Is Nothing Then
-				My.Component.ApplicationManager.Application.ActiveWindow.WindowState = PowerPoint.PpWindowState.ppWindowMaximized
+				My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Microsoft.Office.Interop.PowerPoint.PpWindowState.ppWindowMaximized
 			End If
 			'-- Sauvegarde des paramètres d'une présentation
 			My.Component.Init.SaveParamPresentation(Me.userParameters)
@@ -143,7 +143,7 @@ Friend Class AU2x6213
 			'-- Tâches communes
 			My.Component.InitComplete.CommonTasks(Me.presentation)
 			'-- Active / Selectionnne la première slide
-			My.Component.InitComplete.ActiveSlide(PowerPoint.PpViewType.ppViewNormal, 2, True)
+			My.Component.InitComplete.ActiveSlide(Microsoft.Office.Interop.PowerPoint.PpViewType.ppViewNormal, 2, True)
 			'-- On passe en affichage plan
 			My.Component.ApplicationManager.Application.CommandBars.ExecuteMso("ViewOutlineViewPowerPoint")
 			'-- On tag toutes les shapes sans doublon
@@ -157,7 +157,7 @@ Friend Class AU2x6213
 			My.Component.ApplicationManager.Application.CommandBars.ExecuteMso("FileSave")
 			'-- Opération de fin de page
 			Dim tmpRead As AssignedUnit.ReadyState = My.Component.InitComplete.FinalTasks(Me.Resources, Me.Paths)
-			If tmpRead.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.YES Then
+			If tmpRead.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
 				Return tmpRead
 			End If
@@ -182,7 +182,7 @@ Friend Class AU2x6213
 		Try
 			'-- Taches communes
 			Dim tmpRead As AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks(Me.Resources)
-			If tmpRead.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.YES Then
+			If tmpRead.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return tmpRead
 			End If
@@ -190,31 +190,31 @@ Friend Class AU2x6213
 			My.Component.ApplicationManager.Activate(False)
 			'-- Récupération de la présentation
 			tmpRead = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, Me.presentation, Resources.GetStringValue("File_DestinationName_1"))
-			If tmpRead.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.YES Then
+			If tmpRead.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return tmpRead
 			End If
 			'-- Vérifie que la présentation est active
 			tmpRead = My.Component.PreTest.IsPresentationActive(Me.Resources, Me.presentation)
-			If tmpRead.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.YES Then
+			If tmpRead.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return tmpRead
 			End If
 			'-- Check Latending avant le test
 			tmpRead = My.Component.PreTest.TagOk(Me.Resources, Me.presentation)
-			If tmpRead.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.YES Then
+			If tmpRead.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return tmpRead
 			End If
 			'-- Vérifie que la présentation contient 5 slides
 			tmpRead = My.Component.PreTest.SlidesOk(Me.Resources, Me.presentation, 5)
-			If tmpRead.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.YES Then
+			If tmpRead.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return tmpRead
 			End If
 			'-- Taches de fin de page
 			tmpRead = My.Component.PreTest.FinalTasks(Me.Resources)
-			If tmpRead.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.YES Then
+			If tmpRead.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return tmpRead
 			End If
@@ -235,9 +235,9 @@ Friend Class AU2x6213
 
 	Public Overrides Function Test(ByRef result As Result) As AssignedUnit.ReadyState
 		Dim toolsCommon As Tools.Common
-		Dim pptPane As PowerPoint.Pane = Nothing
+		Dim pptPane As Microsoft.Office.Interop.PowerPoint.Pane = Nothing
 		Dim shapeTag As New Tag
-		Dim docWindow As PowerPoint.DocumentWindow = Nothing
+		Dim docWindow As Microsoft.Office.Interop.PowerPoint.DocumentWindow = Nothing
 		toolsCommon = New Tools.Common
 		Tools.Tracehelp.DebutTrace(Me.GetType.ToString, "Test")
 		' Initialisation du tableau de resultat
@@ -248,14 +248,14 @@ Friend Class AU2x6213
 				result.Score = 0
 				result.Message = Resources.GetStringValue("Html_Response_A")
 				Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-				Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.YES)
+				Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 			End If
 			'-- Mode plan IHM ?
-			If Not (presentation.Windows.Item(1).ViewType = PowerPoint.PpViewType.ppViewNormal And My.Component.ApplicationManager.Application.CommandBars.GetPressedMso("ViewOutlineViewPowerPoint")) Then
+			If Not (presentation.Windows.Item(1).ViewType = Microsoft.Office.Interop.PowerPoint.PpViewType.ppViewNormal And My.Component.ApplicationManager.Application.CommandBars.GetPressedMso("ViewOutlineViewPowerPoint")) Then
 				result.Score = 0
 				result.Message = Resources.GetStringValue("Html_Response_A")
 				Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-				Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.YES)
+				Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 			End If
 			'-- Vérifie le nb de shapes par slide
 			For i As Integer = 1 To 5
@@ -265,13 +265,13 @@ Friend Class AU2x6213
 					result.Score = 0
 					result.Message = Resources.GetStringValue("Html_Response_C")
 					Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-					Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.YES)
+					Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 				Else
 					If Not shapeTag.CheckTag(Me.presentation.Slides(i).Shapes(1), "JALRALOR1") Or Not shapeTag.CheckTag(Me.presentation.Slides(i).Shapes(2), "JALRALOR2") Then
 						result.Score = 0
 						result.Message = Resources.GetStringValue("Html_Response_C")
 						Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-						Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.YES)
+						Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 					End If
 				End If
 				'--Vérifie que l'userinterface n'a pas été modifiée
@@ -279,7 +279,7 @@ Friend Class AU2x6213
 					result.Score = 0
 					result.Message = Resources.GetStringValue("Html_Response_C")
 					Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-					Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.YES)
+					Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 				End If
 			Next
 			'-- Récuperation des noms des titres pour le contrôle
@@ -297,7 +297,7 @@ Friend Class AU2x6213
 				result.Score = 0
 				result.Message = Resources.GetStringValue("Html_Response_B")
 				Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-				Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.YES)
+				Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 			End If
 
 			'-- L'utilisateur est enfin arrivé jusqu'ici, bien joué !
@@ -320,7 +320,7 @@ Friend Class AU2x6213
 			docWindow = Nothing
 		End Try
 		Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-		Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.YES)
+		Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
 	End Function
 
@@ -329,14 +329,14 @@ Friend Class AU2x6213
 		Try
 			'-- Taches communes
 			Dim tmpRead As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Me.Resources)
-			If tmpRead.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.YES Then
+			If tmpRead.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				' When CommonTasks returns NO, files in the working and template folders are
 				' closed first. On any non-YES state, only the application settings are
 				' restored, never the presentation settings.
-				If tmpRead.ReadyState = AssignedUnit.ReadyState.EnuReadyState.NO Then
+				If tmpRead.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
 					'Fermeture de tous les fichier présent dans les dossiers JALRALOR
 					Dim res As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-					If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.YES Then
+					If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 						Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
 						Return res
 					End If
@@ -352,7 +352,7 @@ Friend Class AU2x6213
 			My.Component.TestComplete.CloseWorkingFile(Me.Resources, 1)
 			'-- Fermeture de tous les autres documents
 			tmpRead = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-			If tmpRead.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.YES Then
+			If tmpRead.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
 				Return tmpRead
 			End If
@@ -360,7 +360,7 @@ Friend Class AU2x6213
 			My.Component.TestComplete.RestoreParamApplication(userParameters)
 			'-- Fermeture de tous les fichier présent dans les dossiers JALRALOR
 			tmpRead = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-			If tmpRead.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.YES Then
+			If tmpRead.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
 				Return tmpRead
 			End If
@@ -368,7 +368,7 @@ Friend Class AU2x6213
 			My.Component.TestComplete.QuitAppForHiddenPresentation()
 			'-- Taches de fin de page
 			tmpRead = My.Component.TestComplete.FinalTasks(Me.Resources, Me.Paths)
-			If tmpRead.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.YES Then
+			If tmpRead.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
 				Return tmpRead
 			End If
@@ -400,13 +400,13 @@ Friend Class AU2x6213
 	''' non-exception exit.
 	''' </summary>
 	Private Function CheckLayout(ByVal textTitle1 As String, ByVal textTitle2 As String, ByVal textTitle3 As String, ByVal textTitle4 As String, ByVal textTitle5 As String) As Boolean
-		Dim activePane As PowerPoint.Pane = Nothing
+		Dim activePane As Microsoft.Office.Interop.PowerPoint.Pane = Nothing
 		Dim activePaneIndex As Integer
-		Dim activeTextRange As PowerPoint.TextRange = Nothing
-		Dim ppt As PowerPoint.Application
-		Dim pauOutlineView As PowerPoint.Pane = Nothing
+		Dim activeTextRange As Microsoft.Office.Interop.PowerPoint.TextRange = Nothing
+		Dim ppt As Microsoft.Office.Interop.PowerPoint.Application
+		Dim pauOutlineView As Microsoft.Office.Interop.PowerPoint.Pane = Nothing
 		Dim textCheck As String = String.Empty
-		Dim textsRange2 As PowerPoint.TextRange = Nothing
+		Dim textsRange2 As Microsoft.Office.Interop.PowerPoint.TextRange = Nothing
 
 		Tools.Tracehelp.DebutTrace(Me.GetType.ToString, "CheckLayout")
 		Try
@@ -415,13 +415,13 @@ Friend Class AU2x6213
 			' SelectAll replaces the selection, so the learner's view can be put back.
 			activePaneIndex = ppt.ActiveWindow.Selection.SlideRange.SlideNumber
 			activePane = ppt.ActiveWindow.ActivePane
-			If ppt.ActiveWindow.Selection.Type = PowerPoint.PpSelectionType.ppSelectionText Then activeTextRange = ppt.ActiveWindow.Selection.TextRange
+			If ppt.ActiveWindow.Selection.Type = Microsoft.Office.Interop.PowerPoint.PpSelectionType.ppSelectionText Then activeTextRange = ppt.ActiveWindow.Selection.TextRange
 			'On récupère la zone de la vue plan pour effectuer la selection globale
 			For i = 1 To ppt.ActiveWindow.Panes.Count
 				' Test runs this only after confirming outline view, so an outline pane is
 				' expected. If none is found, pauOutlineView stays Nothing and the Activate
 				' call below fails, which surfaces as CheckLayout_Error.
-				If ppt.ActiveWindow.Panes.Item(i).ViewType = PowerPoint.PpViewType.ppViewOutline Then
+				If ppt.ActiveWindow.Panes.Item(i).ViewType = Microsoft.Office.Interop.PowerPoint.PpViewType.ppViewOutline Then
 					pauOutlineView = My.Component.ApplicationManager.Application.ActiveWindow.Panes.Item(i)
 					Exit For
 				End If
@@ -475,7 +475,7 @@ Friend Class AU2x6213
 	''' Returns to slide numSlide, reactivates the saved pane and reselects the saved text only
 	''' when it is not Nothing and not empty.
 	''' </summary>
-	Private Sub ReInitView(ByVal numSlide As Integer, ByVal activePane As PowerPoint.Pane, ByVal activeTextRange As PowerPoint.TextRange)
+	Private Sub ReInitView(ByVal numSlide As Integer, ByVal activePane As Microsoft.Office.Interop.PowerPoint.Pane, ByVal activeTextRange As Microsoft.Office.Interop.PowerPoint.TextRange)
 		Try
 			Tools.Tracehelp.DebutTrace(Me.GetType.ToString, "ReInitView")
 			My.Component.ApplicationManager.Application.ActiveWindow.View.GotoSlide(numSlide)

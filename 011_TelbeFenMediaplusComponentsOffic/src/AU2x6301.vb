@@ -64,14 +64,14 @@ Friend Class AU2x6301
         at.Tracehelp.DebutTrace(Me.GetType.ToString, "PreInit")
         Try
             Dim isAppInstalled As pb.AssignedUnit.ReadyState = cp.PreInit.isApplicationInstalled(Resources)
-            If isAppInstalled.ReadyState <> pb.AssignedUnit.ReadyState.EnuReadyState.Yes Then
+            If isAppInstalled.ReadyState <> pb.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Every return calls FinTrace first so each DebutTrace is closed on that path.
                 at.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return isAppInstalled
             End If
 
             isAppInstalled = cp.PreInit.IsDialogBoxClosed(Resources)
-            If isAppInstalled.ReadyState <> pb.AssignedUnit.ReadyState.EnuReadyState.Yes Then
+            If isAppInstalled.ReadyState <> pb.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 at.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return isAppInstalled
             End If
@@ -83,7 +83,7 @@ Friend Class AU2x6301
             userParameters = cp.PreInit.SaveParamApplication(Resources)
             'Comparaison des paramètres à la fin de la ressource et affichage d'un message si nécesaire
             isAppInstalled = cp.PreInit.FinalTasks(Resources)
-            If isAppInstalled.ReadyState <> pb.AssignedUnit.ReadyState.EnuReadyState.Yes Then
+            If isAppInstalled.ReadyState <> pb.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 at.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return isAppInstalled
             End If
@@ -112,7 +112,7 @@ Friend Class AU2x6301
         Dim folderInfos As pb.Component.FolderInfos
         Try
             Dim readyState As pb.AssignedUnit.ReadyState = cp.Init.CommonTasks(Resources, Paths)
-            If readyState.ReadyState <> pb.AssignedUnit.ReadyState.EnuReadyState.Yes Then
+            If readyState.ReadyState <> pb.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 at.Tracehelp.FinTrace(Me.GetType.ToString, "Init")
                 Return readyState
             Else
@@ -168,7 +168,7 @@ Friend Class AU2x6301
             'Enregistrer le fichier
             cp.ApplicationManager.Application.CommandBars.ExecuteMso("FileSave")
             Dim isAppInstalled As pb.AssignedUnit.ReadyState = cp.InitComplete.FinalTasks(Resources, Paths)
-            If isAppInstalled.ReadyState <> pb.AssignedUnit.ReadyState.EnuReadyState.Yes Then
+            If isAppInstalled.ReadyState <> pb.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 at.Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return isAppInstalled
             End If
@@ -198,28 +198,28 @@ Friend Class AU2x6301
             result = cp.PreTest.CommonTasks(Resources)
             ' Each check returns the first non-Yes state, so later checks only run on a
             ' presentation that passed the earlier ones.
-            If result.ReadyState <> pb.AssignedUnit.ReadyState.EnuReadyState.Yes Then
+            If result.ReadyState <> pb.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 at.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
             cp.ApplicationManager.Activate(False)
             result = cp.PreTest.GetPresentation(Resources, Paths, presentation, Resources.GetStringValue("File_DestinationName_1"))
-            If result.ReadyState <> pb.AssignedUnit.ReadyState.EnuReadyState.Yes Then
+            If result.ReadyState <> pb.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 at.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
             result = cp.PreTest.IsPresentationActive(Resources, presentation)
-            If result.ReadyState <> pb.AssignedUnit.ReadyState.EnuReadyState.Yes Then
+            If result.ReadyState <> pb.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 at.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
             result = cp.PreTest.TagOk(Resources, presentation)
-            If result.ReadyState <> pb.AssignedUnit.ReadyState.EnuReadyState.Yes Then
+            If result.ReadyState <> pb.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 at.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
             result = cp.PreTest.SlidesOk(Resources, presentation, 4)
-            If result.ReadyState <> pb.AssignedUnit.ReadyState.EnuReadyState.Yes Then
+            If result.ReadyState <> pb.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 at.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
@@ -227,12 +227,12 @@ Friend Class AU2x6301
             tagShape = tag.CheckPresentationShape(cp.ApplicationManager.Application.ActivePresentation, 1, Resources.GetStringValue("Var_TagTriangle"), True)
             enuTypeForm = oc.MsoAutoShapeType.msoShapeIsoscelesTriangle
             result = IsFormDeletedOrModified(Resources, presentation, 1, enuTypeForm)
-            If result.ReadyState <> pb.AssignedUnit.ReadyState.EnuReadyState.Yes Then
+            If result.ReadyState <> pb.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 at.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
             result = cp.PreTest.FinalTasks(Resources)
-            If result.ReadyState <> pb.AssignedUnit.ReadyState.EnuReadyState.Yes Then
+            If result.ReadyState <> pb.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 at.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
@@ -273,7 +273,7 @@ Friend Class AU2x6301
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_C")
                 at.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New pb.AssignedUnit.ReadyState(pb.AssignedUnit.ReadyState.EnuReadyState.Yes)
+                Return New pb.AssignedUnit.ReadyState(pb.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' While the presentation is running as a slide show, the answer is refused with
@@ -282,7 +282,7 @@ Friend Class AU2x6301
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_A")
                 at.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return New pb.AssignedUnit.ReadyState(pb.AssignedUnit.ReadyState.EnuReadyState.Yes)
+                Return New pb.AssignedUnit.ReadyState(pb.AssignedUnit.ReadyState.EnuReadyState.Ok)
             Else
                 ' Windows(1) is the presentation's first document window, whatever the
                 ' variable is called. Its current selection is what gets scored.
@@ -294,7 +294,7 @@ Friend Class AU2x6301
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_A")
                 at.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return New pb.AssignedUnit.ReadyState(pb.AssignedUnit.ReadyState.EnuReadyState.Yes)
+                Return New pb.AssignedUnit.ReadyState(pb.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' This is checked before the tag so that selecting the triangle together with any
@@ -303,7 +303,7 @@ Friend Class AU2x6301
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 at.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New pb.AssignedUnit.ReadyState(pb.AssignedUnit.ReadyState.EnuReadyState.Yes)
+                Return New pb.AssignedUnit.ReadyState(pb.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' The count is exactly 1 here, so ShapeRange(1) is the single selected shape. Only
@@ -312,7 +312,7 @@ Friend Class AU2x6301
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_A")
                 at.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return New pb.AssignedUnit.ReadyState(pb.AssignedUnit.ReadyState.EnuReadyState.Yes)
+                Return New pb.AssignedUnit.ReadyState(pb.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             ' 100 only when the single selected shape is the tagged triangle. Every other path
             ' scores 0.
@@ -331,7 +331,7 @@ Friend Class AU2x6301
             mySlideShowWindow = Nothing
         End Try
         at.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New pb.AssignedUnit.ReadyState(pb.AssignedUnit.ReadyState.EnuReadyState.Yes)
+        Return New pb.AssignedUnit.ReadyState(pb.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     ''' <summary>
@@ -345,10 +345,10 @@ Friend Class AU2x6301
             ' first. A failed close returns at once without restoring settings. A successful
             ' close leads to Yes being returned below. Any other non-Yes state is returned
             ' unchanged after the application settings are restored.
-            If isAppInstalled.ReadyState <> pb.AssignedUnit.ReadyState.EnuReadyState.Yes Then
-                If isAppInstalled.ReadyState = pb.AssignedUnit.ReadyState.EnuReadyState.No Then
+            If isAppInstalled.ReadyState <> pb.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If isAppInstalled.ReadyState = pb.AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     isAppInstalled = cp.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If isAppInstalled.ReadyState <> pb.AssignedUnit.ReadyState.EnuReadyState.Yes Then
+                    If isAppInstalled.ReadyState <> pb.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         at.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return isAppInstalled
                     End If
@@ -363,14 +363,14 @@ Friend Class AU2x6301
                 cp.TestComplete.CloseWorkingFile(Resources, 1)
                 'Fermer tous les fichiers ouverts auparavant par l'utilisateur et reouvre le fichier de travail
                 isAppInstalled = cp.TestComplete.CloseOtherFiles(Resources)
-                If isAppInstalled.ReadyState <> pb.AssignedUnit.ReadyState.EnuReadyState.Yes Then
+                If isAppInstalled.ReadyState <> pb.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     at.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                     Return isAppInstalled
                 End If
                 cp.TestComplete.RestoreParamApplication(userParameters)
 
                 isAppInstalled = cp.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                If isAppInstalled.ReadyState <> pb.AssignedUnit.ReadyState.EnuReadyState.Yes Then
+                If isAppInstalled.ReadyState <> pb.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     at.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                     Return isAppInstalled
                 End If
@@ -378,7 +378,7 @@ Friend Class AU2x6301
                 cp.TestComplete.QuitAppForHiddenPresentation()
                 '8 - Derniers traitements
                 isAppInstalled = cp.TestComplete.FinalTasks(Resources, Paths)
-                If isAppInstalled.ReadyState <> pb.AssignedUnit.ReadyState.EnuReadyState.Yes Then
+                If isAppInstalled.ReadyState <> pb.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     at.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                     Return isAppInstalled
                 End If
@@ -443,7 +443,7 @@ Friend Class AU2x6301
                                                       messageBoxContent)
             Else
                 at.Tracehelp.FinTrace("PreTest", "IsFormDeletedOrModified", "Ok")
-                Return New pb.AssignedUnit.ReadyState(pb.AssignedUnit.ReadyState.EnuReadyState.Yes)
+                Return New pb.AssignedUnit.ReadyState(pb.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
         Catch ex As WindowsApplicationException
             at.Tracehelp.FinTrace("PreTest", "IsFormDeletedOrModified")

@@ -72,14 +72,14 @@ Friend Class AU2x6302
 
             ' Lancement des prérequis pour la preinit
             Dim ReadyState = My.Component.PreInit.isApplicationInstalled(Resources) ' test présence Powerpoint installée ?
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return ReadyState
             End If
 
             ' Vérifie si une fenêtre de dialogue Powerpoint est active
             ReadyState = My.Component.PreInit.IsDialogBoxClosed(Resources)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return ReadyState
             End If
@@ -92,7 +92,7 @@ Friend Class AU2x6302
 
             ' Lancement des tâches finales
             ReadyState = My.Component.PreInit.FinalTasks(Resources)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return ReadyState
             End If
@@ -128,7 +128,7 @@ Friend Class AU2x6302
         Try
 
             Dim ReadyState = My.Component.Init.CommonTasks(Resources, Paths)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "Init")
                 Return ReadyState
             End If
@@ -214,7 +214,7 @@ Friend Class AU2x6302
             CType(My.Component.ApplicationManager.Application, Application).CommandBars.ExecuteMso("FileSave")
 
             Dim ReadyState = My.Component.InitComplete.FinalTasks(Resources, Paths)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "InitComplete")
                 Return ReadyState
             End If
@@ -250,7 +250,7 @@ Friend Class AU2x6302
         Try
 
             Dim ReadyState = My.Component.PreTest.CommonTasks(Resources)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return ReadyState
             End If
@@ -260,26 +260,26 @@ Friend Class AU2x6302
             My.Component.ApplicationManager.Activate(False)
 
             returnValues = My.Component.PreTest.GetPresentation(Resources, Paths, workingPresentation, CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
-            If returnValues.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If returnValues.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return returnValues
             End If
 
             returnValues = My.Component.PreTest.IsPresentationActive(Resources, workingPresentation)
-            If returnValues.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If returnValues.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return returnValues
             End If
 
             returnValues = My.Component.PreTest.TagOk(Resources, workingPresentation)
-            If returnValues.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If returnValues.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return returnValues
             End If
 
             ' verifie si le nombre de pages de la présentation est toujours correct
             returnValues = My.Component.PreTest.SlidesOk(Resources, workingPresentation, 4)
-            If returnValues.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If returnValues.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return returnValues
             End If
@@ -293,19 +293,19 @@ Friend Class AU2x6302
             ' an isosceles triangle.
             totalDeleted = MsoAutoShapeType.msoShapeIsoscelesTriangle
             returnValues = My.Component.PreTest.IsFormDeleted(Resources, workingPresentation, 1, tagShape, totalDeleted)
-            If returnValues.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If returnValues.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return returnValues
             End If
 
             returnValues = My.Component.PreTest.IsFormGrouped(Resources, workingPresentation, 1, tagShape)
-            If returnValues.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If returnValues.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return returnValues
             End If
 
             ReadyState = My.Component.PreTest.FinalTasks(Resources)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return ReadyState
             End If
@@ -375,7 +375,7 @@ Friend Class AU2x6302
                 result.Score = 0
                 result.Message = CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_A")
                 Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_A")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' verifie Left
@@ -383,7 +383,7 @@ Friend Class AU2x6302
                 result.Score = 0
                 result.Message = CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_B")
                 Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' verifie Top
@@ -391,7 +391,7 @@ Friend Class AU2x6302
                 result.Score = 0
                 result.Message = CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_C")
                 Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
 
@@ -415,7 +415,7 @@ Friend Class AU2x6302
         End Try
 
         Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 #End Region
 
@@ -429,14 +429,14 @@ Friend Class AU2x6302
 
             returnValues = My.Component.TestComplete.CommonTasks(Resources)
 
-            If returnValues.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If returnValues.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On Retry, only the folder files are closed and the application settings
                 ' restored. If that close succeeds, the Ready state it returns is passed back,
                 ' and the presentation settings, working file and other files are not handled
                 ' on this path.
-                If returnValues.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Retry Then
+                If returnValues.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     returnValues = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If returnValues.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                    If returnValues.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                         Return returnValues
                     End If
@@ -459,7 +459,7 @@ Friend Class AU2x6302
 
             ' Fermeture des fichiers qui auraient pu être laissés ouverts par l'enregistreur
             returnValues = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If returnValues.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If returnValues.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return returnValues
             End If
@@ -470,7 +470,7 @@ Friend Class AU2x6302
             ' Files in the working and template folders are closed only after the application
             ' settings have been restored.
             returnValues = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-            If returnValues.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If returnValues.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return returnValues
             End If
@@ -479,7 +479,7 @@ Friend Class AU2x6302
 
             ' Fermeture des autres fichiers auxquels le stagiaire a accédé
             returnValues = My.Component.TestComplete.FinalTasks(Resources, Paths)
-            If returnValues.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If returnValues.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return returnValues
             End If

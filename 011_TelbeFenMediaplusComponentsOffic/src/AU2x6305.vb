@@ -342,7 +342,7 @@ Friend Class AU2x6305
             If lrsReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' Files are closed only for NotOk. Other non-Ok states skip the closing, but the
                 ' application settings are still restored and the original state is returned.
-                If lrsReturn.ReadyState = ReadyState.EnuReadyState.NotOk Then
+                If lrsReturn.ReadyState = ReadyState.EnuReadyState.Ko Then
                     ' Close working file and files which are opened in template folders
                     ' and in working folder
                     lrsReturn = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
@@ -419,12 +419,12 @@ Friend Class AU2x6305
             ' if form is deleted : less shape in slide
             If returnShape.LessShape Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "IsFormDeleted305", "ShowDialogAndStartAgain")
-                Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndComeBack, msg)
+                Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction, msg)
             End If
             ' if form is replace : type of shape has changed
             If Not presentation.Slides(numSlide).Shapes(returnShape.ShapeIndex).AutoShapeType = MsoCore.MsoAutoShapeType.msoShapeRectangle Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "IsFormDeleted305", "ShowDialogAndStartAgain")
-                Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndComeBack, msg)
+                Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction, msg)
             End If
             Tracehelp.FinTrace(Me.GetType.ToString, "IsFormDeleted305", "Ok")
             Return New ReadyState(ReadyState.EnuReadyState.Ok)

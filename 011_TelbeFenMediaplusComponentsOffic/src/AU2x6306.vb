@@ -65,7 +65,7 @@ Friend Class AU2x6306
 
             'test application installed
             returnValue = My.Component.PreInit.isApplicationInstalled(Me.Resources)
-            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Successful Then
+            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Every exit path calls FinTrace, so each DebutTrace entry in the trace has a
                 ' matching end.
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
@@ -74,7 +74,7 @@ Friend Class AU2x6306
 
             'is dialog box closed
             returnValue = My.Component.PreInit.IsDialogBoxClosed(Me.Resources)
-            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Successful Then
+            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return returnValue
             End If
@@ -86,7 +86,7 @@ Friend Class AU2x6306
             userParameters = My.Component.PreInit.SaveParamApplication(Me.Resources)
 
             returnValue = My.Component.PreInit.FinalTasks(Me.Resources)
-            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Successful Then
+            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return returnValue
             End If
@@ -124,7 +124,7 @@ Friend Class AU2x6306
 
         Try
             Dim returnValue As AssignedUnit.ReadyState = My.Component.Init.CommonTasks(Me.Resources, Me.Paths)
-            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Successful Then
+            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "Init")
                 Return returnValue
             End If
@@ -191,7 +191,7 @@ Friend Class AU2x6306
             My.Component.InitComplete.TagShapes(My.Component.ApplicationManager.Application.ActivePresentation, 1, False)
             My.Component.ApplicationManager.Application.CommandBars.ExecuteMso("FileSave")
             Dim returnValue As AssignedUnit.ReadyState = My.Component.InitComplete.FinalTasks(Me.Resources, Me.Paths)
-            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Successful Then
+            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return returnValue
             End If
@@ -228,7 +228,7 @@ Friend Class AU2x6306
         Try
             Dim returnValue As AssignedUnit.ReadyState
             returnValue = My.Component.PreTest.CommonTasks(Me.Resources)
-            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Successful Then
+            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnValue
             End If
@@ -236,13 +236,13 @@ Friend Class AU2x6306
             My.Component.ApplicationManager.Activate(False)
 
             returnValue = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, presentation, Me.Resources.GetStringValue("File_DestinationName_1"))
-            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Successful Then
+            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnValue
             End If
 
             returnValue = My.Component.PreTest.IsPresentationActive(Me.Resources, presentation)
-            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Successful Then
+            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnValue
             End If
@@ -250,13 +250,13 @@ Friend Class AU2x6306
             ' The tag check runs after the presentation is found and active, because it needs
             ' the working deck.
             returnValue = My.Component.PreTest.TagOk(Me.Resources, presentation)
-            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Successful Then
+            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnValue
             End If
 
             returnValue = My.Component.PreTest.SlidesOk(Me.Resources, presentation, 4)
-            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Successful Then
+            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnValue
             End If
@@ -267,7 +267,7 @@ Friend Class AU2x6306
             returnShape = shapeTag.CheckPresentationShape(presentation, 1, Resources.GetStringValue("Var_TagRectangle"), True)
 
             returnValue = IsFormDeleted306(Resources, presentation, 1, returnShape, Resources.GetStringValue("Var_NameShape"))
-            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Successful Then
+            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnValue
             End If
@@ -275,14 +275,14 @@ Friend Class AU2x6306
             ' Uses the same returnShape as IsFormDeleted306, so it only runs once that shape
             ' has passed the existence check.
             returnValue = My.Component.PreTest.IsFormGrouped(Me.Resources, presentation, 1, returnShape)
-            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Successful Then
+            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnValue
             End If
 
 
             returnValue = My.Component.PreTest.FinalTasks(Me.Resources)
-            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Successful Then
+            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnValue
             End If
@@ -337,14 +337,14 @@ Friend Class AU2x6306
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Successful)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             If Math.Round(presentation.Slides(1).Shapes(returnShape.ShapeIndex).Width, 3) <> SizeToCheck Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_A")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Successful)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             result.Score = 100
@@ -366,7 +366,7 @@ Friend Class AU2x6306
         End Try
 
         Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Successful)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     ''' <summary>
@@ -380,15 +380,15 @@ Friend Class AU2x6306
             Dim returnValue As AssignedUnit.ReadyState
 
             returnValue = My.Component.TestComplete.CommonTasks(Me.Resources)
-            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Successful Then
+            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On the Hidden path, the files in the target and template folders are closed
                 ' first. Only application parameters are restored before the non-successful
                 ' state is returned.
-                If returnValue.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Hidden Then
+                If returnValue.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     'if hidden we need to check if other application are open.
-                    returnValue = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.TargetFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+                    returnValue = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
 
-                    If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Successful Then
+                    If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return returnValue
                     End If
@@ -405,7 +405,7 @@ Friend Class AU2x6306
             My.Component.TestComplete.CloseWorkingFile(Me.Resources, 1)
 
             returnValue = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Successful Then
+            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return returnValue
             End If
@@ -413,9 +413,9 @@ Friend Class AU2x6306
             My.Component.TestComplete.RestoreParamApplication(userParameters)
 
 
-            returnValue = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.TargetFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+            returnValue = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
 
-            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Successful Then
+            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return returnValue
             End If
@@ -424,7 +424,7 @@ Friend Class AU2x6306
             My.Component.TestComplete.QuitAppForHiddenPresentation()
 
             returnValue = My.Component.TestComplete.FinalTasks(Me.Resources, Me.Paths)
-            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Successful Then
+            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return returnValue
             End If
@@ -496,7 +496,7 @@ Friend Class AU2x6306
             End If
 
             Tracehelp.FinTrace(Me.GetType.ToString, "IsFormDeleted306", "Ok")
-            Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Successful)
+            Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
         Catch oEx As WindowsApplicationException
             Tracehelp.FinTrace(Me.GetType.ToString, "IsFormDeleted306")
             Throw

@@ -89,14 +89,14 @@ Friend Class AU2x6309
             Dim preInitReadyState As ReadyState = My.Component.PreInit.isApplicationInstalled(Resources)
             ' Every check that is not ready returns straight away, so later checks and
             ' MyBase.PreInit run only when all earlier ones pass.
-            If preInitReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If preInitReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return preInitReadyState
             End If
 
             ' Vérifie si une boite de dialogue est ouverte
             preInitReadyState = My.Component.PreInit.IsDialogBoxClosed(Resources)
-            If preInitReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If preInitReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return preInitReadyState
             End If
@@ -108,7 +108,7 @@ Friend Class AU2x6309
             Me.userParameters = My.Component.PreInit.SaveParamApplication(Resources)
 
             preInitReadyState = My.Component.PreInit.FinalTasks(Resources)
-            If preInitReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If preInitReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return preInitReadyState
             End If
@@ -151,7 +151,7 @@ Friend Class AU2x6309
         Try
 
             Dim initReadyState As ReadyState = My.Component.Init.CommonTasks(Resources, Paths)
-            If initReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If initReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Init")
                 Return initReadyState
             End If
@@ -234,7 +234,7 @@ Friend Class AU2x6309
             My.Component.ApplicationManager.Application.CommandBars.ExecuteMso("FileSave")
 
             Dim initCompleteReadyState As ReadyState = My.Component.InitComplete.FinalTasks(Resources, Paths)
-            If initCompleteReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If initCompleteReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return initCompleteReadyState
             End If
@@ -274,7 +274,7 @@ Friend Class AU2x6309
         Try
 
             Dim pretestReadyState As ReadyState = My.Component.PreTest.CommonTasks(Resources)
-            If pretestReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If pretestReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return pretestReadyState
             End If
@@ -282,25 +282,25 @@ Friend Class AU2x6309
             My.Component.ApplicationManager.Activate(False)
 
             pretestReadyState = My.Component.PreTest.GetPresentation(Resources, Paths, Me.presentation, Resources.GetStringValue("File_DestinationName_1"))
-            If pretestReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If pretestReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return pretestReadyState
             End If
 
             pretestReadyState = My.Component.PreTest.IsPresentationActive(Resources, presentation)
-            If pretestReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If pretestReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return pretestReadyState
             End If
 
             pretestReadyState = My.Component.PreTest.TagOk(Resources, presentation)
-            If pretestReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If pretestReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return pretestReadyState
             End If
 
             pretestReadyState = My.Component.PreTest.SlidesOk(Resources, Me.presentation, 4)
-            If pretestReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If pretestReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return pretestReadyState
             End If
@@ -310,19 +310,19 @@ Friend Class AU2x6309
             Me.returnShape = tag.CheckPresentationShape(Me.presentation, 2, Resources.GetStringValue("Var_TagLine"), True)
 
             pretestReadyState = My.Component.PreTest.IsFormDeleted(Resources, presentation, 2, Me.returnShape, Nothing)
-            If pretestReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If pretestReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return pretestReadyState
             End If
 
             pretestReadyState = My.Component.PreTest.IsFormGrouped(Resources, Me.presentation, 2, Me.returnShape)
-            If pretestReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If pretestReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return pretestReadyState
             End If
 
             pretestReadyState = My.Component.PreTest.FinalTasks(Resources)
-            If pretestReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If pretestReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return pretestReadyState
             End If
@@ -376,7 +376,7 @@ Friend Class AU2x6309
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_A")
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_A")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             'Règle 2 (la largeur du contour de la forme groupée sélectionnée doit mesurer 3 points )
@@ -384,7 +384,7 @@ Friend Class AU2x6309
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             'Règle 3 (le type de trait du contour de la forme groupée sélectionnée doit être ' : tirets')
@@ -392,7 +392,7 @@ Friend Class AU2x6309
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_C")
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_C")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             'Si toutes les conditions sont remplies alors : Objet correctement formaté
@@ -412,7 +412,7 @@ Friend Class AU2x6309
         End Try
 
         Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
-        Return New ReadyState(ReadyState.EnuReadyState.Ready)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
     End Function
 #End Region
@@ -435,13 +435,13 @@ Friend Class AU2x6309
         Try
 
             Dim testcompleteReadyState As ReadyState = My.Component.TestComplete.CommonTasks(Resources)
-            If testcompleteReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If testcompleteReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' On NotReady the folder files are left open. On any other state that is not
                 ' Ready they are closed first. In both cases the application settings are
                 ' restored before the state is returned.
-                If testcompleteReadyState.ReadyState <> ReadyState.EnuReadyState.NotReady Then
+                If testcompleteReadyState.ReadyState <> ReadyState.EnuReadyState.Ko Then
                     Dim newTestcompleteReadyState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If newTestcompleteReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+                    If newTestcompleteReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return newTestcompleteReadyState
                     End If
@@ -458,7 +458,7 @@ Friend Class AU2x6309
             My.Component.TestComplete.CloseWorkingFile(Resources)
 
             testcompleteReadyState = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If testcompleteReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If testcompleteReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return testcompleteReadyState
             End If
@@ -468,7 +468,7 @@ Friend Class AU2x6309
             My.Component.TestComplete.RestoreParamApplication(Me.userParameters)
 
             testcompleteReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-            If testcompleteReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If testcompleteReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return testcompleteReadyState
             End If
@@ -476,7 +476,7 @@ Friend Class AU2x6309
             My.Component.TestComplete.QuitAppForHiddenPresentation()
 
             testcompleteReadyState = My.Component.TestComplete.FinalTasks(Resources, Paths)
-            If testcompleteReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If testcompleteReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return testcompleteReadyState
             End If

@@ -101,13 +101,13 @@ Friend Class AU2x6310 : Inherits AssignedUnitModel
             ' Each check returns at the first state that is not OK, so later checks and saving
             ' the settings are skipped.
             readyState = My.Component.PreInit.isApplicationInstalled(Me.Resources)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return readyState
             End If
 
             readyState = My.Component.PreInit.IsDialogBoxClosed(Me.Resources)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return readyState
             End If
@@ -118,7 +118,7 @@ Friend Class AU2x6310 : Inherits AssignedUnitModel
             userParameters = My.Component.PreInit.SaveParamApplication(Me.Resources)
 
             readyState = My.Component.PreInit.FinalTasks(Me.Resources)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return readyState
             End If
@@ -151,7 +151,7 @@ Friend Class AU2x6310 : Inherits AssignedUnitModel
             Dim readyState As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
 
             readyState = My.Component.Init.CommonTasks(Me.Resources, Me.Paths)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "Init")
                 Return readyState
             End If
@@ -179,8 +179,8 @@ Friend Class AU2x6310 : Inherits AssignedUnitModel
             ' On sauvegarde les paramètres utilisateurs de la présentation
             My.Component.Init.SaveParamPresentation(userParameters)
 
-            readyState = My.Component.Init.FinalTasks(Me.Resources, Paths, userParameters)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            My.Component.Init.FinalTasks(Me.Resources, Paths, userParameters)
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "Init")
                 Return readyState
             End If
@@ -225,7 +225,7 @@ Friend Class AU2x6310 : Inherits AssignedUnitModel
             My.Component.ApplicationManager.Application.CommandBars.ExecuteMso("FileSave")
 
             readyState = My.Component.InitComplete.FinalTasks(Me.Resources, Me.Paths)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "InitComplete")
                 Return readyState
             End If
@@ -257,7 +257,7 @@ Friend Class AU2x6310 : Inherits AssignedUnitModel
         Try
 
             readyState = My.Component.PreTest.CommonTasks(Me.Resources)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return readyState
             End If
@@ -267,28 +267,28 @@ Friend Class AU2x6310 : Inherits AssignedUnitModel
 
             'On récupère la 1ère  présentation détectée dont l'intitulé est passé en paramètre de la fonction
             readyState = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, presentation, Me.Resources.GetStringValue("File_DestinationName_1"))
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return readyState
             End If
 
             'Controle que la présentation récupéré précédemment est active
             readyState = My.Component.PreTest.IsPresentationActive(Me.Resources, presentation)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return readyState
             End If
 
             'Controle que la valeur du tag JALRALOR est toujours présente
             readyState = My.Component.PreTest.TagOk(Me.Resources, presentation)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return readyState
             End If
 
             'Controle d'un slide
             readyState = My.Component.PreTest.SlidesOk(Me.Resources, presentation, 4)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return readyState
             End If
@@ -302,21 +302,21 @@ Friend Class AU2x6310 : Inherits AssignedUnitModel
             ' The deletion check runs before the grouping check, so a missing rectangle is
             ' reported as deleted, not as grouped.
             readyState = My.Component.PreTest.IsFormDeleted(Me.Resources, presentation, 1, returnShape, formType)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return readyState
             End If
 
             'Controle si l'objet samtype=picture n'est pas groupé
             readyState = My.Component.PreTest.IsFormGrouped(Me.Resources, presentation, 1, returnShape)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return readyState
             End If
 
 
             readyState = My.Component.PreTest.FinalTasks(Me.Resources)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return readyState
             End If
@@ -360,7 +360,7 @@ Friend Class AU2x6310 : Inherits AssignedUnitModel
                 result.Message = Resources.GetStringValue("Html_Response_A")
                 ' A wrong answer is still a normal result, so the state is OK; only exceptions
                 ' report a failure of this phase.
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             result.Score = 100
             result.Message = Resources.HtmlWellDone
@@ -379,7 +379,7 @@ Friend Class AU2x6310 : Inherits AssignedUnitModel
 
         ' Only the full-marks path reaches this closing trace with "Ok".
         Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Ok")
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
 
     End Function
@@ -389,14 +389,14 @@ Friend Class AU2x6310 : Inherits AssignedUnitModel
         Try
 
             Dim readyState = My.Component.TestComplete.CommonTasks(Me.Resources)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only on KO are the working and template folders closed here; any other
                 ' non-OK state goes straight on to restoring the application settings. If that
                 ' close itself fails, closeState is returned and the application settings are
                 ' not restored.
-                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.KO Then
+                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-                    If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+                    If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                         Return closeState
                     End If
@@ -416,7 +416,7 @@ Friend Class AU2x6310 : Inherits AssignedUnitModel
 
             'Fermeture des autres fichiers
             readyState = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return readyState
             End If
@@ -426,7 +426,7 @@ Friend Class AU2x6310 : Inherits AssignedUnitModel
 
             'Fermeture des fichiers dans les dossiers working et template
             readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return readyState
             End If
@@ -435,7 +435,7 @@ Friend Class AU2x6310 : Inherits AssignedUnitModel
             My.Component.TestComplete.QuitAppForHiddenPresentation()
 
             readyState = My.Component.TestComplete.FinalTasks(Me.Resources, Me.Paths)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return readyState
             End If

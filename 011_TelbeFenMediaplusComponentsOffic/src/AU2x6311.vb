@@ -96,14 +96,14 @@ Friend Class AU2x6311
             objReadyState = My.Component.PreInit.isApplicationInstalled(Me.Resources)
             ' Any state other than Yes_ is returned to the caller as is, and the later steps
             ' do not run.
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes_ Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), methodName)
                 Return objReadyState
             End If
 
             'Vérifie s’il n'y a aucune boite de dialogue
             objReadyState = My.Component.PreInit.IsDialogBoxClosed(Me.Resources)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes_ Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), methodName)
                 Return objReadyState
             End If
@@ -116,7 +116,7 @@ Friend Class AU2x6311
 
             'stocke quelques propriétés utiles dans le presse-papier PROPJ
             objReadyState = My.Component.PreInit.FinalTasks(Me.Resources)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes_ Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), methodName)
                 Return objReadyState
             End If
@@ -164,7 +164,7 @@ Friend Class AU2x6311
         Try
             'Creation et suppression de tous les éléments
             objReadyState = My.Component.Init.CommonTasks(Me.Resources, Paths)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes_ Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), methodName)
                 Return objReadyState
             End If
@@ -175,7 +175,7 @@ Friend Class AU2x6311
             oFolderinfos.SourceFolder = Paths.SourceFilePath
             ' The copy target is the working directory that Paths.WorkingFile resolves against
             ' when the file is opened.
-            oFolderinfos.DestinationFolder = Paths.WorkingDirectory(Me.Resources)
+            oFolderinfos.DestinationFolder = Paths.WorkingFolder(Me.Resources)
             ' The destination name from File_DestinationName_1 must match the name used to
             ' open the file below and the name passed to GetPresentation in PreTest.
             oFileInfos = New FileInfos(DirectCast(Me.Resources, V1.ResourceManager).GetStringValue("File_SourceName_1"), DirectCast(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
@@ -267,7 +267,7 @@ Friend Class AU2x6311
             objReadyState = My.Component.InitComplete.FinalTasks(Me.Resources, Paths)
             ' The file has already been saved when this state is checked, so a non-Yes_ state
             ' does not undo the save.
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes_ Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), methodName)
                 Return objReadyState
             End If
@@ -312,7 +312,7 @@ Friend Class AU2x6311
             '   Vérification des pré-requis avant d'effectuer le test
             '--------------------------------------------------------
             objReadyState = My.Component.PreTest.CommonTasks(Me.Resources)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes_ Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), methodName)
                 Return objReadyState
             End If
@@ -328,7 +328,7 @@ Friend Class AU2x6311
             objReadyState = My.Component.PreTest.GetPresentation(Me.Resources, Paths, presentation, DirectCast(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
             ' GetPresentation receives the same destination file name that Init copied and
             ' opened.
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes_ Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), methodName)
                 Return objReadyState
             End If
@@ -337,7 +337,7 @@ Friend Class AU2x6311
             '   3	Vérifie si la présentation est active
             '--------------------------------------------------------
             objReadyState = My.Component.PreTest.IsPresentationActive(Me.Resources, presentation)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes_ Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), methodName)
                 Return objReadyState
             End If
@@ -346,7 +346,7 @@ Friend Class AU2x6311
             '4. Vérifie si toutes les formes sont bien taggées
             '--------------------------------------------------------
             objReadyState = My.Component.PreTest.TagOk(Me.Resources, presentation)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes_ Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), methodName)
                 Return objReadyState
             End If
@@ -356,7 +356,7 @@ Friend Class AU2x6311
             '--------------------------------------------------------
             objReadyState = My.Component.PreTest.SlidesOk(Me.Resources, presentation, 4)
             ' 4 is the slide count passed to SlidesOk.
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes_ Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), methodName)
                 Return objReadyState
             End If
@@ -367,7 +367,7 @@ Friend Class AU2x6311
             objReadyState = My.Component.PreTest.NewShapeInMask(Me.Resources, 1, presentation, 1, 0, 0)
             ' Each check stops PreTest at its first non-Yes_ state, so later checks never run
             ' against a presentation that failed an earlier one.
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes_ Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), methodName)
                 Return objReadyState
             End If
@@ -377,7 +377,7 @@ Friend Class AU2x6311
             '19  Nettoyage des variables temporaires, vidage du presse-papier
             '--------------------------------------------------------
             objReadyState = My.Component.PreTest.FinalTasks(Me.Resources)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes_ Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), methodName)
                 Return objReadyState
             End If
@@ -430,7 +430,7 @@ Friend Class AU2x6311
                 Tracehelp.FinTrace(Me.GetType.ToString(), methodName, "Html_Response_B")
                 ' An exercise that fails is still a Yes_ ReadyState. The outcome travels in
                 ' result.Score and result.Message, not in the returned state.
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Yes_)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             '--------------------------------------------------------
@@ -440,7 +440,7 @@ Friend Class AU2x6311
                 result.Score = Fields.JalralorScore.FAILED
                 result.Message = DirectCast(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_D")
                 Tracehelp.FinTrace(Me.GetType.ToString(), methodName, "Html_Response_D")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Yes_)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             '--------------------------------------------------------
@@ -453,7 +453,7 @@ Friend Class AU2x6311
                 result.Score = Fields.JalralorScore.FAILED
                 result.Message = DirectCast(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_A")
                 Tracehelp.FinTrace(Me.GetType.ToString(), methodName, "Html_Response_A")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Yes_)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
 
@@ -466,7 +466,7 @@ Friend Class AU2x6311
                 result.Score = Fields.JalralorScore.FAILED
                 result.Message = DirectCast(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_C")
                 Tracehelp.FinTrace(Me.GetType.ToString(), methodName, "Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Yes_)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             '--------------------------------------------------------
@@ -479,7 +479,7 @@ Friend Class AU2x6311
                 result.Score = Fields.JalralorScore.FAILED
                 result.Message = DirectCast(Resources, V1.ResourceManager).GetStringValue("Html_Response_E")
                 Tracehelp.FinTrace(Me.GetType.ToString(), methodName, "Html_Response_E")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Yes_)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             '--------------------------------------------------------
@@ -492,7 +492,7 @@ Friend Class AU2x6311
                 result.Score = Fields.JalralorScore.FAILED
                 result.Message = DirectCast(Resources, V1.ResourceManager).GetStringValue("Html_Response_F")
                 Tracehelp.FinTrace(Me.GetType.ToString(), methodName, "Html_Response_F")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Yes_)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' This is reached only when all six checks pass.
@@ -514,7 +514,7 @@ Friend Class AU2x6311
             objNewShape = Nothing
         End Try
         Tracehelp.FinTrace(Me.GetType.ToString(), methodName, "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Yes_)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     ''' <summary>
@@ -540,17 +540,17 @@ Friend Class AU2x6311
             '   2   Teste l’existence du fichier PPT courant et sa fermeture éventuelle
             '--------------------------------------------------------
             objReadyState = My.Component.TestComplete.CommonTasks(Me.Resources)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes_ Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Warning_ is the only state other than Yes_ that leads to closing the files
                 ' in the working and template folders. When that close succeeds, its Yes_ is
                 ' the value returned below. The remaining steps and MyBase.TestComplete are
                 ' then skipped.
-                If objReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Warning_ Then
+                If objReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     '--------------------------------------------------------
                     ' 7 Ferme tous les fichiers ouverts dans les dossiers de travail
                     '--------------------------------------------------------
-                    objReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingDirectory(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-                    If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes_ Then
+                    objReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+                    If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType.ToString(), methodName)
                         Return objReadyState
                     End If
@@ -570,15 +570,15 @@ Friend Class AU2x6311
             Call My.Component.TestComplete.CloseWorkingFile(Me.Resources, 1)
 
             objReadyState = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes_ Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), methodName)
                 Return objReadyState
             End If
             ' This is reached only after CloseOtherFiles returns Yes_. If CloseOtherFiles
             ' fails, application parameters are not restored on this path.
             Call My.Component.TestComplete.RestoreParamApplication(Me.userParameters)
-            objReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingDirectory(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes_ Then
+            objReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), methodName)
                 Return objReadyState
             End If
@@ -586,7 +586,7 @@ Friend Class AU2x6311
 
             ' 13. Nettoyage des variables temporaires, vidage du presse-papier
             objReadyState = My.Component.TestComplete.FinalTasks(Me.Resources, Me.Paths)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes_ Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType.ToString(), methodName)
                 Return objReadyState

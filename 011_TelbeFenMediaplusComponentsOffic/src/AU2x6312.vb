@@ -87,13 +87,13 @@ Friend Class AU2x6312
         Try
 
             Dim ReadyState As Base.AssignedUnit.ReadyState = My.Component.PreInit.isApplicationInstalled(Me.Resources)
-            If ReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If ReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return ReadyState
             End If
 
             ReadyState = My.Component.PreInit.IsDialogBoxClosed(Me.Resources)
-            If ReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If ReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return ReadyState
             End If
@@ -105,7 +105,7 @@ Friend Class AU2x6312
             Me.userParameters = My.Component.PreInit.SaveParamApplication(Me.Resources)
 
             ReadyState = My.Component.PreInit.FinalTasks(Me.Resources)
-            If ReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If ReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return ReadyState
             End If
@@ -135,7 +135,7 @@ Friend Class AU2x6312
         Try
 
             Dim ReadyState As Base.AssignedUnit.ReadyState = My.Component.Init.CommonTasks(Me.Resources, Me.Paths)
-            If ReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If ReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "Init")
                 Return ReadyState
             End If
@@ -205,7 +205,7 @@ Friend Class AU2x6312
             My.Component.ApplicationManager.Application.CommandBars.ExecuteMso("FileSave")
 
             readyState = My.Component.InitComplete.FinalTasks(Me.Resources, Me.Paths)
-            If readyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If readyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "InitComplete")
                 Return readyState
             End If
@@ -237,45 +237,45 @@ Friend Class AU2x6312
 
         Try
             Dim readyState As Base.AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks(Me.Resources)
-            If readyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If readyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return readyState
             End If
 
             My.Component.ApplicationManager.Activate(False)
             readyState = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, Me.presentation, Me.Resources.GetStringValue("File_DestinationName_1"))
-            If readyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If readyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return readyState
             End If
 
             readyState = My.Component.PreTest.IsPresentationActive(Me.Resources, Me.presentation)
-            If readyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If readyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return readyState
             End If
 
             readyState = My.Component.PreTest.TagOk(Me.Resources, Me.presentation)
-            If readyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If readyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return readyState
             End If
 
             readyState = My.Component.PreTest.SlidesOk(Me.Resources, Me.presentation, 4)
-            If readyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If readyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return readyState
             End If
 
             ' The title is found on slide 1 by the tag named in Var_TagTitle.
             readyState = My.Component.PreTest.TagShapeOk(Me.Resources, Me.presentation, 1, Me.Resources.GetStringValue("Var_TagTitle"), Me.shapeStateTitle, True)
-            If readyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If readyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return readyState
             End If
 
             readyState = My.Component.PreTest.IsSlideMasterOK(Me.Resources, Me.presentation, Me.countShapeDesign, 1, Me.customLayout, Me.countShapeLayout, 1)
-            If readyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If readyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return readyState
             End If
@@ -283,13 +283,13 @@ Friend Class AU2x6312
             ' Runs after the master and layout checks. It rejects an answer where the effect was
             ' put on the master or the layout instead of the slide.
             readyState = CheckMask(Me.Resources, Me.presentation, Me.customLayout)
-            If readyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If readyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return readyState
             End If
 
             readyState = My.Component.PreTest.FinalTasks(Me.Resources)
-            If readyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If readyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return readyState
             End If
@@ -327,7 +327,7 @@ Friend Class AU2x6312
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_A")
                 Tracehelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_A")
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             Else
                 result.Score = 100
                 result.Message = Me.Resources.HtmlWellDone
@@ -347,19 +347,19 @@ Friend Class AU2x6312
 
         Tracehelp.FinTrace(Me.GetType().ToString, "Test", "Ok")
 
-        Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.OK)
+        Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As Base.AssignedUnit.ReadyState
         Tracehelp.DebutTrace(Me.GetType().ToString, "TestComplete")
         Try
             Dim readyState As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Me.Resources)
-            If readyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If readyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only a NOK state closes the files in the working and template folders. Any other
                 ' non-OK state skips closing but still restores the application settings.
-                If readyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.NOK Then
+                If readyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim readyStateForClose As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-                    If readyStateForClose.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+                    If readyStateForClose.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
                         Return readyStateForClose
                     End If
@@ -375,7 +375,7 @@ Friend Class AU2x6312
             My.Component.TestComplete.CloseWorkingFile(Me.Resources, 1)
 
             readyState = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If readyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If readyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return readyState
             End If
@@ -385,7 +385,7 @@ Friend Class AU2x6312
             My.Component.TestComplete.RestoreParamApplication(Me.userParameters)
 
             readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-            If readyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If readyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return readyState
             End If
@@ -394,7 +394,7 @@ Friend Class AU2x6312
             My.Component.TestComplete.QuitAppForHiddenPresentation()
 
             readyState = My.Component.TestComplete.FinalTasks(Me.Resources, Me.Paths)
-            If readyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If readyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return readyState
             End If
@@ -446,7 +446,7 @@ Friend Class AU2x6312
 
             End If
             Tracehelp.FinTrace(Me.GetType().ToString, "CheckMask", "OK")
-            Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.OK, message)
+            Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok, message)
         Catch wex As Common.Exceptions.WindowsApplicationException
             Tracehelp.FinTrace(Me.GetType().ToString, "CheckMask")
             Throw

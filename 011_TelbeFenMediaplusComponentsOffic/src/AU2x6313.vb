@@ -63,13 +63,13 @@ Friend Class AU2x6313
 
 
 			RetourPreInit = My.Component.PreInit.isApplicationInstalled(Me.Resources)
-			If (RetourPreInit.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+			If (RetourPreInit.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 				Tools.Tracehelp.FinTrace(Me.GetType().ToString, "PreInit")
 				Return RetourPreInit
 			End If
 
 			RetourPreInit = My.Component.PreInit.IsDialogBoxClosed(Me.Resources)
-			If (RetourPreInit.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+			If (RetourPreInit.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 				Tools.Tracehelp.FinTrace(Me.GetType().ToString, "PreInit")
 				Return RetourPreInit
 			End If
@@ -81,7 +81,7 @@ Friend Class AU2x6313
 			userParameters = My.Component.PreInit.SaveParamApplication(Resources)
 
 			RetourPreInit = My.Component.PreInit.FinalTasks(Resources)
-			If (RetourPreInit.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+			If (RetourPreInit.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 				Tools.Tracehelp.FinTrace(Me.GetType().ToString, "PreInit")
 				Return RetourPreInit
 			End If
@@ -115,7 +115,7 @@ Friend Class AU2x6313
 			Dim ftires As Client.Plugin.Base.AssignedUnit.ReadyState
 
 			ftires = My.Component.Init.CommonTasks(Me.Resources, Me.Paths)
-			If (ftires.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+			If (ftires.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 				Tools.Tracehelp.FinTrace(Me.GetType().ToString, "Init")
 				Return ftires
 			End If
@@ -181,7 +181,7 @@ Friend Class AU2x6313
             My.Component.ApplicationManager.Application.CommandBars.ExecuteMso("FileSave")
             tir = My.Component.InitComplete.FinalTasks(Me.Resources, Me.Paths)
 
-            If (tir.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (tir.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString, "InitComplete")
                 Return tir
             End If
@@ -210,7 +210,7 @@ Friend Class AU2x6313
 			Dim ptResult As Client.Plugin.Base.AssignedUnit.ReadyState
 
 			ptResult = My.Component.PreTest.CommonTasks(Me.Resources)
-			If (ptResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+			If (ptResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 				Tools.Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
 				Return ptResult
 			End If
@@ -218,25 +218,25 @@ Friend Class AU2x6313
 			My.Component.ApplicationManager.Activate(False)
 
 			ptResult = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, presentation, Me.Resources.GetStringValue("File_DestinationName_1"))
-			If (ptResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+			If (ptResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 				Tools.Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
 				Return ptResult
 			End If
 
 			ptResult = My.Component.PreTest.IsPresentationActive(Me.Resources, presentation)
-			If (ptResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+			If (ptResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 				Tools.Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
 				Return ptResult
 			End If
 
 			ptResult = My.Component.PreTest.TagOk(Me.Resources, presentation)
-			If (ptResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+			If (ptResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 				Tools.Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
 				Return ptResult
 			End If
 
 			ptResult = My.Component.PreTest.SlidesOk(Me.Resources, presentation, 4)
-			If (ptResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+			If (ptResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 				Tools.Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
 				Return ptResult
 			End If
@@ -244,14 +244,14 @@ Friend Class AU2x6313
             ' Test indexes slide 1 with shapeTitle.ShapeIndex, so this check must leave shapeTitle
             ' set before Test runs.
             ptResult = My.Component.PreTest.TagShapeOk(Me.Resources, presentation, 1, Me.Resources.GetStringValue("Var_TagTitle"), shapeTitle, True)
-            If (ptResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (ptResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return ptResult
             End If
 
             ' Compares the master and layout against the shape counts recorded in InitComplete.
             ptResult = My.Component.PreTest.IsSlideMasterOK(Me.Resources, presentation, countShapeDesign, 1, customLayout, countShapeLayout, 1)
-            If (ptResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (ptResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return ptResult
             End If
@@ -259,14 +259,14 @@ Friend Class AU2x6313
             ' Runs after IsSlideMasterOK and reads the customLayout field, which is Nothing unless
             ' that call assigned it.
             ptResult = CheckMask(Me.Resources, presentation, customLayout)
-            If (ptResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (ptResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return ptResult
             End If
 
 
 			ptResult = My.Component.PreTest.FinalTasks(Me.Resources)
-			If (ptResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+			If (ptResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 				Tools.Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
 				Return ptResult
 			End If
@@ -303,17 +303,17 @@ Friend Class AU2x6313
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_A")
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_A")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             ElseIf ShapeSameStyle(shape) = False Then
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_C")
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_C")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             ElseIf shape.TextFrame2.TextRange.Font.Shadow.Style <> o.MsoShadowStyle.msoShadowStyleOuterShadow Or Math.Round(shape.TextFrame2.TextRange.Font.Shadow.OffsetX, 4) <> -15.0283 Or Math.Round(shape.TextFrame2.TextRange.Font.Shadow.OffsetY, 5) <> 19.23534 Then
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_B")
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_B")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             Else
 
                 ' Résultat 3 : Bon résultat !
@@ -338,7 +338,7 @@ Friend Class AU2x6313
 		End Try
 
 		Tools.Tracehelp.FinTrace(Me.GetType().ToString, "Test", "Ok")
-		Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+		Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 	End Function
 
 	Public Overrides Function TestComplete() As Client.Plugin.Base.AssignedUnit.ReadyState
@@ -347,15 +347,15 @@ Friend Class AU2x6313
 			Dim tcr As Client.Plugin.Base.AssignedUnit.ReadyState
 
 			tcr = My.Component.TestComplete.CommonTasks(Me.Resources)
-			If (tcr.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+			If (tcr.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 
 				' On the not-ready path, application settings are still restored before returning.
 				' Presentation settings are not restored here, and the working file is not closed
 				' here. Files in the product's folders are closed only for NotReady.
-				If (tcr.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.NotReady) Then
+				If (tcr.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko) Then
 					Dim tcr2 As Client.Plugin.Base.AssignedUnit.ReadyState
 					tcr2 = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)
-					If (tcr2.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+					If (tcr2.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 						Tools.Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
 						Return tcr2
 					End If
@@ -373,7 +373,7 @@ Friend Class AU2x6313
             My.Component.TestComplete.CloseWorkingFile(Me.Resources, 1)
 
             tcr = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If (tcr.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (tcr.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return tcr
             End If
@@ -382,7 +382,7 @@ Friend Class AU2x6313
             My.Component.TestComplete.RestoreParamApplication(userParameters)
 
             tcr = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)
-            If (tcr.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (tcr.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return tcr
             End If
@@ -390,7 +390,7 @@ Friend Class AU2x6313
             My.Component.TestComplete.QuitAppForHiddenPresentation()
 
             tcr = My.Component.TestComplete.FinalTasks(Me.Resources, Me.Paths)
-            If (tcr.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (tcr.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return tcr
             End If
@@ -494,7 +494,7 @@ Friend Class AU2x6313
             Else
 
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString, "CheckMask", "OK")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready, msg)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok, msg)
 
             End If
 

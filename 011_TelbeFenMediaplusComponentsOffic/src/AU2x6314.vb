@@ -156,7 +156,7 @@ Friend Class AU2x6314
             ' The source file is copied to the destination folder under the destination name,
             ' and the same destination name is then used to open the working file.
             IoFolders.SourceFolder = Paths.SourceFilePath
-            IoFolders.DestinationFolder = Paths.DestinationFolder(Resources)
+            IoFolders.DestinationFolder = Paths.WorkingFolder(Resources)
 
             IoFiles = New TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileInfos( _
             Resources.GetStringValue("File_SourceName_1"), _
@@ -463,9 +463,9 @@ Friend Class AU2x6314
                 ' Files in the destination and template folders are closed only when
                 ' CommonTasks reports TestFailed. If that close fails, its state is returned
                 ' and application settings are not restored.
-                If IoRdyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.TestFailed Then
+                If IoRdyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
 
-                    Dim IoCloseState As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.DestinationFolder(Resources), Paths.TemplateFolder(Resources), Resources)
+                    Dim IoCloseState As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
 
                     If Not IoCloseState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
@@ -503,7 +503,7 @@ Friend Class AU2x6314
 
             'Vérifier qu'il ne reste rien dans les dossiers JALRALOR 1 et JALRALOR 2
             'S'il reste un fichier ouvert, là je bloque
-            IoRdyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.DestinationFolder(Resources), Paths.TemplateFolder(Resources), Resources)
+            IoRdyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
             ' A file still open in either folder stops TestComplete here, before
             ' QuitAppForHiddenPresentation and FinalTasks run.
             If Not IoRdyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then

@@ -67,14 +67,14 @@ Friend Class AU2x6315
             Dim state = My.Component.PreInit.isApplicationInstalled(Me.Resources)
             ' The installation check comes first. The update dialog is checked only when the
             ' application is installed.
-            If (state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace([GetType]().ToString, "PreInit")
                 Return state
             End If
 
             ' Vérifie que la boite de dialogue de mise à jour n'est pas ouverte. 
             state = My.Component.PreInit.IsDialogBoxClosed(Me.Resources)
-            If (state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace([GetType]().ToString, "PreInit")
                 Return state
             End If
@@ -87,7 +87,7 @@ Friend Class AU2x6315
 
             'Tache finale de la phase d'init
             state = My.Component.PreInit.FinalTasks(Me.Resources)
-            If (state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace([GetType]().ToString, "PreInit")
                 Return state
             End If
@@ -121,7 +121,7 @@ Friend Class AU2x6315
 
             'Initialisation des tâches Communes à toutes les unités affectées
             Dim readyState = My.Component.Init.CommonTasks(Me.Resources, Me.Paths)
-            If (readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace([GetType]().ToString, "Init")
                 Return readyState
             End If
@@ -207,7 +207,7 @@ Friend Class AU2x6315
 
             'Tache finale de la phase de Initcomplete
             Dim state = My.Component.InitComplete.FinalTasks(Me.Resources, Me.Paths)
-            If (state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace([GetType]().ToString, "InitComplete")
                 Return state
             End If
@@ -235,7 +235,7 @@ Friend Class AU2x6315
             Dim state = My.Component.PreTest.CommonTasks(Me.Resources)
             ' Each check returns its state at the first result that is not Ready, so every
             ' later step can assume the earlier ones passed.
-            If (state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace([GetType]().ToString, "PreTest")
                 Return state
             End If
@@ -245,7 +245,7 @@ Friend Class AU2x6315
             ' Lecture du Pointeur du fichier de l'exercice.
             '----------------------------------------------
             state = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, presentation, Me.Resources.GetStringValue("File_DestinationName_1"))
-            If (state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace([GetType]().ToString, "PreTest")
                 Return state
             End If
@@ -255,7 +255,7 @@ Friend Class AU2x6315
             state = My.Component.PreTest.IsPresentationActive(Me.Resources, presentation)
             ' The WordArt search further down reads ActivePresentation rather than
             ' presentation, so it runs only after this activity check has passed.
-            If (state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace([GetType]().ToString, "PreTest")
                 Return state
             End If
@@ -263,7 +263,7 @@ Friend Class AU2x6315
             ' Vérifie le tag de l'unité affectée.
             '------------------------------------
             state = My.Component.PreTest.TagOk(Me.Resources, presentation)
-            If (state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace([GetType]().ToString, "PreTest")
                 Return state
             End If
@@ -271,7 +271,7 @@ Friend Class AU2x6315
             ' Vérifie si les diapositive sont égale a celle attendu (4)
             '----------------------------------------------
             state = My.Component.PreTest.SlidesOk(Me.Resources, presentation, 4)
-            If (state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace([GetType]().ToString, "PreTest")
                 Return state
             End If
@@ -285,7 +285,7 @@ Friend Class AU2x6315
             state = My.Component.PreTest.IsFormDeleted(Me.Resources, presentation, 1, returnWordArt, Nothing)
             ' IsFormDeleted here and IsFormGrouped next both take returnWordArt, so the search
             ' above must stay before them. The slide count given to SlidesOk is 4.
-            If (state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace([GetType]().ToString, "PreTest")
                 Return state
             End If
@@ -293,14 +293,14 @@ Friend Class AU2x6315
             ' Verifie que la forme est grouped
             '--------------------------------
             state = My.Component.PreTest.IsFormGrouped(Me.Resources, presentation, 1, returnWordArt)
-            If (state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace([GetType]().ToString, "PreTest")
                 Return state
             End If
 
             'Tache finale de la phase de PreTest.
             state = My.Component.PreTest.FinalTasks(Me.Resources)
-            If (state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace([GetType]().ToString, "PreTest")
                 Return state
             End If
@@ -345,7 +345,7 @@ Friend Class AU2x6315
                 ' A wrong answer is still a Ready state. The outcome is carried by
                 ' result.Score and result.Message, not by the returned state. Only the first
                 ' rule broken is reported.
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Vérifie si la Rotation est = à ZERO.
@@ -353,7 +353,7 @@ Friend Class AU2x6315
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_B")
                 Tracehelp.FinTrace([GetType]().ToString, "Test", "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Vérifie si la Rotation est =  à 15.
@@ -361,7 +361,7 @@ Friend Class AU2x6315
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_C")
                 Tracehelp.FinTrace([GetType]().ToString, "Test", "Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Score 100 is reached only when no 3D rotation is set and the rotation is exactly
@@ -379,7 +379,7 @@ Friend Class AU2x6315
         End Try
         Tracehelp.FinTrace([GetType]().ToString, "Test", "Ok")
         'Le test s'est correctement effectué
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     ''' <summary>
@@ -394,7 +394,7 @@ Friend Class AU2x6315
 
             'Traitement de fin sans le fichier de travail en cours, 
             'Si l'étape TestComplete c'est correctement effectuée
-            If (readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 
                 ' Restauration des paramètres d'origine de la présentation.
                 My.Component.TestComplete.RestoreParamPresentation(Me.savedUserParameters)
@@ -404,7 +404,7 @@ Friend Class AU2x6315
 
                 ' Ferme tout les autres Exercices ouvert.
                 readyState = My.Component.TestComplete.CloseOtherFiles(Resources)
-                If (readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+                If (readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                     Tracehelp.FinTrace([GetType]().ToString, "TestComplete")
                     Return readyState
                 End If
@@ -414,7 +414,7 @@ Friend Class AU2x6315
 
                 ' Fermer tous les fichiers contenus dans les dossiers de travail et de modèles
                 readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-                If (readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+                If (readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                     Tracehelp.FinTrace([GetType]().ToString, "TestComplete")
                     Return readyState
                 End If
@@ -424,11 +424,11 @@ Friend Class AU2x6315
                 ' closed. Any other non-Ready state skips that. Both still restore the
                 ' application settings and return the CommonTasks state, which skips
                 ' QuitAppForHiddenPresentation and FinalTasks.
-                If (readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.PreTestError) Then
+                If (readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko) Then
 
                     ' Fermer tous les fichiers contenus dans les dossiers de travail et de modèles
                     Dim closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-                    If (closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+                    If (closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                         Tracehelp.FinTrace([GetType]().ToString, "TestComplete")
                         Return closeState
                     End If
@@ -445,7 +445,7 @@ Friend Class AU2x6315
             My.Component.TestComplete.QuitAppForHiddenPresentation()
 
             readyState = My.Component.TestComplete.FinalTasks(Me.Resources, Me.Paths)
-            If (readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace([GetType]().ToString, "TestComplete")
                 Return readyState
             End If

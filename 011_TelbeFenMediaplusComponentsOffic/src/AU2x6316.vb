@@ -70,13 +70,13 @@ Class AU2x6316
             ' Each readiness check returns its state at once when it is not Ready, so later steps
             ' never run against an unready environment.
             Dim returnState = My.Component.PreInit.isApplicationInstalled(Me.Resources)
-            If Not returnState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not returnState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreInit")
                 Return returnState
             End If
 
             returnState = My.Component.PreInit.IsDialogBoxClosed(Me.Resources)
-            If Not returnState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not returnState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreInit")
                 Return returnState
             End If
@@ -88,7 +88,7 @@ Class AU2x6316
             userParameters = My.Component.PreInit.SaveParamApplication(Resources)
 
             returnState = My.Component.PreInit.FinalTasks(Resources)
-            If Not returnState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not returnState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreInit")
                 Return returnState
             End If
@@ -121,7 +121,7 @@ Class AU2x6316
         Try
 
             Dim returnReadyState = My.Component.Init.CommonTasks(Resources, Paths)
-            If returnReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If returnReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "Init")
                 Return returnReadyState
             End If
@@ -199,7 +199,7 @@ Class AU2x6316
             My.Component.ApplicationManager.Application.CommandBars.ExecuteMso("FileSave")
 
             Dim returnReadyState = My.Component.InitComplete.FinalTasks(Resources, Paths)
-            If returnReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If returnReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "InitComplete")
                 Return returnReadyState
             End If
@@ -234,7 +234,7 @@ Class AU2x6316
         Try
 
             returnReadyState = My.Component.PreTest.CommonTasks(Resources)
-            If Not returnReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not returnReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnReadyState
             End If
@@ -242,25 +242,25 @@ Class AU2x6316
             My.Component.ApplicationManager.Activate(False)
 
             returnReadyState = My.Component.PreTest.GetPresentation(Resources, Paths, Presentation, Resources.GetStringValue("File_DestinationName_1"))
-            If Not returnReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not returnReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnReadyState
             End If
 
             returnReadyState = My.Component.PreTest.IsPresentationActive(Resources, Presentation)
-            If Not returnReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not returnReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnReadyState
             End If
 
             returnReadyState = My.Component.PreTest.TagOk(Resources, Presentation)
-            If Not returnReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not returnReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnReadyState
             End If
 
             returnReadyState = My.Component.PreTest.SlidesOk(Resources, Presentation, 4)
-            If Not returnReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not returnReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnReadyState
             End If
@@ -281,20 +281,20 @@ Class AU2x6316
             ' first square that fails stops PreTest and returns that state.
             For Each shapeState In listShape
                 returnReadyState = My.Component.PreTest.IsFormDeleted(Resources, Presentation, 1, shapeState, form)
-                If Not returnReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                If Not returnReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     FinTrace(Me.GetType.ToString, "PreTest")
                     Return returnReadyState
                 End If
 
                 returnReadyState = My.Component.PreTest.IsFormGrouped(Resources, Presentation, 1, shapeState)
-                If Not returnReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                If Not returnReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     FinTrace(Me.GetType.ToString, "PreTest")
                     Return returnReadyState
                 End If
             Next
 
             returnReadyState = My.Component.PreTest.FinalTasks(Resources)
-            If Not returnReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not returnReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnReadyState
             End If
@@ -341,7 +341,7 @@ Class AU2x6316
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_A")
                 FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return (New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready))
+                Return (New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok))
             End If
 
             ' Square 2 is the only square whose original Top is kept. Squares 1 and 3 must be
@@ -351,7 +351,7 @@ Class AU2x6316
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_C")
                 FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return (New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready))
+                Return (New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok))
             End If
 
             If Not (Presentation.Slides.Item(1).Shapes.Item(returnSquare2.ShapeIndex).Top = Presentation.Slides.Item(1).Shapes.Item(returnSquare1.ShapeIndex).Top) Or _
@@ -359,7 +359,7 @@ Class AU2x6316
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return (New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready))
+                Return (New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok))
             End If
 
             If Not (Presentation.Slides.Item(1).Shapes.Item(returnSquare1.ShapeIndex).Left = leftSquare1) Or _
@@ -368,7 +368,7 @@ Class AU2x6316
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_D")
                 FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
-                Return (New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready))
+                Return (New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok))
             End If
 
             ' The score is all or nothing: 100 is reached only when every check above has passed.
@@ -387,7 +387,7 @@ Class AU2x6316
         End Try
 
         FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return (New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready))
+        Return (New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok))
     End Function
 
     ' ****************************************************************************
@@ -400,14 +400,14 @@ Class AU2x6316
         Try
 
             Dim returnReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Resources)
-            If returnReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If returnReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On the not-ready path, files are closed only when the state is Initializable.
                 ' Application parameters are restored in either case, but presentation parameters
                 ' are not restored on this path.
-                If returnReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Initializable Then
+                If returnReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim returnTestComplete As AssignedUnit.ReadyState
                     returnTestComplete = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If returnTestComplete.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                    If returnTestComplete.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         FinTrace(Me.GetType.ToString, "TestComplete")
                         Return returnTestComplete
                     End If
@@ -424,7 +424,7 @@ Class AU2x6316
             My.Component.TestComplete.CloseWorkingFile(Resources, 1)
 
             returnReadyState = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If returnReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If returnReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "TestComplete")
                 Return returnReadyState
             End If
@@ -432,7 +432,7 @@ Class AU2x6316
             My.Component.TestComplete.RestoreParamApplication(userParameters)
 
             returnReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-            If returnReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If returnReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "TestComplete")
                 Return returnReadyState
             End If
@@ -441,7 +441,7 @@ Class AU2x6316
             My.Component.TestComplete.QuitAppForHiddenPresentation()
 
             returnReadyState = My.Component.TestComplete.FinalTasks(Resources, Paths)
-            If returnReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If returnReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "TestComplete")
                 Return returnReadyState
             End If

@@ -155,7 +155,7 @@ Friend Class AU2x6317
             'Copie des fichiers du projet
             lioFolderInfos = New TelbeFen.Mediaplus.Client.Plugin.Base.Component.FolderInfos
             lioFolderInfos.SourceFolder = Me.Paths.SourceFilePath
-            lioFolderInfos.DestinationFolder = Me.Paths.WorkingPath(Me.Resources)
+            lioFolderInfos.DestinationFolder = Me.Paths.WorkingFolder(Me.Resources)
 
             lioFileInfos = New TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
             lioFolderInfos.FileInfosList.Add(lioFileInfos)
@@ -457,9 +457,9 @@ Friend Class AU2x6317
             ' folders closed first. If that close also fails, its state is returned and the
             ' application parameters stay unrestored.
             If lioReturn.ReadyState <> EnuReadyState.Ok Then
-                If lioReturn.ReadyState = EnuReadyState.Failed Then
+                If lioReturn.ReadyState = EnuReadyState.Ko Then
                     'Fermeture des programmes n'étant pas gérés par une exception
-                    Dim lioReturnTemplate As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingPath(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+                    Dim lioReturnTemplate As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If lioReturnTemplate.ReadyState <> EnuReadyState.Ok Then
                         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return lioReturnTemplate
@@ -487,7 +487,7 @@ Friend Class AU2x6317
             My.Component.TestComplete.RestoreParamApplication(Me.userParameters)
 
             'Fermeture des programmes n'étant pas gérés par une exception
-            lioReturn = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingPath(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+            lioReturn = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
             If lioReturn.ReadyState <> EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return lioReturn

@@ -476,7 +476,7 @@ Friend Class AU2x6318
                 ' the folder files. When that succeeds, Ok is returned here without the remaining
                 ' closing steps. Any other non-Ok state is returned unchanged after the parameters
                 ' are restored.
-                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Cancel Then
+                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     ' Note : Utile uniquement si vous ne souhaiter pas afficher une zone de dialogue indiquant les fichiers dans lesquels vous 
                     ' avez trouvé des erreurs.
                     readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
@@ -606,10 +606,10 @@ Friend Class AU2x6318
             Next
 
             For i As Integer = 1 To groupShape.GroupItems.Count
-                ' A missing or short Identite tag makes Substring(0, 3) throw
+                ' A missing or short Identite tag makes Substring(0, 8) throw
                 ' ArgumentOutOfRangeException. That item is skipped and the others are still read.
                 Try
-                    If groupShape.GroupItems(i).Tags("Identite").Substring(0, 3) = "JALRALOR" Then
+                    If groupShape.GroupItems(i).Tags("Identite").Substring(0, 8) = "JALRALOR" Then
                         myListTagInGroup.Add(groupShape.GroupItems(i).Tags("Identite"))
                     End If
 

@@ -141,7 +141,7 @@ Friend Class AU2x6320
             My.Component.Init.SaveParamPresentation(userParameters)
 
             ' userParameters goes on to FinalTasks after SaveParamPresentation has run with it.
-            readyState = My.Component.Init.FinalTasks(Resources, Paths, userParameters)
+            My.Component.Init.FinalTasks(Resources, Paths, userParameters)
             If readyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(methodeName, "Init")
                 Return readyState
@@ -339,7 +339,7 @@ Friend Class AU2x6320
                 'ouvert dans les fichiers de travail, alors que tout est potentiellement ouvert
 
 
-                If (readyState.ReadyState = ReadyState.EnuReadyState.Timeout) Then
+                If (readyState.ReadyState = ReadyState.EnuReadyState.Ko) Then
 
                     ' On a timeout, all files in the working and template folders are closed. If
                     ' that succeeds, readyState is now Ok and is returned below, so

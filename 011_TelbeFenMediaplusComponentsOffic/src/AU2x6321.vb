@@ -63,7 +63,7 @@ Friend Class AU2x6321
     ''' </summary>
     ''' <returns>Retourne l'état de préparation de la pré-initialisation du projet.</returns>
     Public Overrides Function PreInit() As Client.Plugin.Base.AssignedUnit.ReadyState
-        DebutTrace(Me.GetType.ToString, "PreInit")
+        Tools.Tracehelp.DebutTrace(Me.GetType.ToString, "PreInit")
 
         Try
 
@@ -74,14 +74,14 @@ Friend Class AU2x6321
             If Not result.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Each early return calls FinTrace itself so every DebutTrace has a matching end,
                 ' whichever branch exits.
-                FinTrace(Me.GetType.ToString, "PreInit")
+                Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return result
             End If
 
             'Tester si la boite de dialogue est fermée
             result = My.Component.PreInit.IsDialogBoxClosed(Resources)
             If Not result.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                FinTrace(Me.GetType.ToString, "PreInit")
+                Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return result
             End If
 
@@ -94,13 +94,13 @@ Friend Class AU2x6321
             'Executer les tâches finales
             result = My.Component.PreInit.FinalTasks(Resources)
             If Not result.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                FinTrace(Me.GetType.ToString, "PreInit")
+                Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return result
             End If
         Catch ex As WindowsApplicationException
             ' Exceptions already of this type are rethrown unchanged, so the error number set by
             ' the failing step is kept.
-            FinTrace(Me.GetType.ToString, "PreInit")
+            Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
             Throw
         Catch ex As Exception
             ' Any other exception is wrapped with this phase's number from enuExceptionNumber,
@@ -110,11 +110,11 @@ Friend Class AU2x6321
             "Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
             nex.ErrorNumber = enuExceptionNumber.AU2x6321_PreInit_Error
             Trace.TraceError("Error : " & nex.ToString)
-            FinTrace(Me.GetType.ToString, "PreInit")
+            Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
             Throw nex
         End Try
 
-        FinTrace(Me.GetType.ToString, "PreInit")
+        Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
 
         ' The base PreInit is reached only when every check returned Ok and nothing threw.
         Return MyBase.PreInit()
@@ -127,7 +127,7 @@ Friend Class AU2x6321
     ''' </summary>
     ''' <returns>Retourne l'état de préparation de l'initialisation du projet.</returns>
     Public Overrides Function Init() As Client.Plugin.Base.AssignedUnit.ReadyState
-        DebutTrace(Me.GetType.ToString, "Init")
+        Tools.Tracehelp.DebutTrace(Me.GetType.ToString, "Init")
 
         Dim fileInfos As FileInfos
         Dim folderInfos As FolderInfos
@@ -138,7 +138,7 @@ Friend Class AU2x6321
             'Executer les tâches communes
             result = My.Component.Init.CommonTasks(Resources, Paths)
             If Not result.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                FinTrace(Me.GetType.ToString, "Init")
+                Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Init")
                 Return result
             End If
 
@@ -176,7 +176,7 @@ Friend Class AU2x6321
             My.Component.Init.FinalTasks(Resources, Paths, userParameters)
 
         Catch ex As WindowsApplicationException
-            FinTrace(Me.GetType.ToString, "Init")
+            Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Init")
             Throw
         Catch ex As Exception
             Dim nex As WindowsApplicationException
@@ -184,14 +184,14 @@ Friend Class AU2x6321
                 "Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
             nex.ErrorNumber = enuExceptionNumber.AU2x6321_Init_Error
             Trace.TraceError("Error : " & nex.ToString)
-            FinTrace(Me.GetType.ToString, "Init")
+            Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Init")
             Throw nex
         Finally
             folderInfos = Nothing
             fileInfos = Nothing
         End Try
 
-        FinTrace(Me.GetType.ToString, "Init")
+        Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Init")
 
         Return MyBase.Init()
     End Function
@@ -201,7 +201,7 @@ Friend Class AU2x6321
     ''' déroulement en cours du scénario.
     ''' </summary>
     Public Overrides Function InitComplete() As Client.Plugin.Base.AssignedUnit.ReadyState
-        DebutTrace(Me.GetType.ToString, "InitComplete")
+        Tools.Tracehelp.DebutTrace(Me.GetType.ToString, "InitComplete")
 
         Try
 
@@ -220,12 +220,12 @@ Friend Class AU2x6321
             'Tâches finales
             Dim result As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.InitComplete.FinalTasks(Resources, Paths)
             If Not result.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                FinTrace(Me.GetType.ToString, "InitComplete")
+                Tools.Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return result
             End If
 
         Catch ex As WindowsApplicationException
-            FinTrace(Me.GetType.ToString, "InitComplete")
+            Tools.Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
             Throw
         Catch ex As Exception
             Dim nex As WindowsApplicationException
@@ -233,11 +233,11 @@ Friend Class AU2x6321
                 "Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
             nex.ErrorNumber = enuExceptionNumber.AU2x6321_InitComplete_Error
             Trace.TraceError("Error : " & nex.ToString)
-            FinTrace(Me.GetType.ToString, "InitComplete")
+            Tools.Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
             Throw nex
         End Try
 
-        FinTrace(Me.GetType.ToString, "InitComplete")
+        Tools.Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
 
         Return MyBase.InitComplete()
     End Function
@@ -251,7 +251,7 @@ Friend Class AU2x6321
     ''' </summary>
     ''' <returns>Retourne l'état de préparation du prétest du projet.</returns>
     Public Overrides Function PreTest() As Client.Plugin.Base.AssignedUnit.ReadyState
-        DebutTrace(Me.GetType.ToString, "PreTest")
+        Tools.Tracehelp.DebutTrace(Me.GetType.ToString, "PreTest")
 
         Try
             Dim result As Client.Plugin.Base.AssignedUnit.ReadyState
@@ -259,7 +259,7 @@ Friend Class AU2x6321
             'Exécuter les tâches communes
             result = My.Component.PreTest.CommonTasks(Resources)
             If Not result.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                FinTrace(Me.GetType.ToString, "PreTest")
+                Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
 
@@ -269,28 +269,28 @@ Friend Class AU2x6321
             'Acquisition de la présentation
             result = My.Component.PreTest.GetPresentation(Resources, Paths, presentation, CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
             If Not result.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                FinTrace(Me.GetType.ToString, "PreTest")
+                Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
 
             'Présentation active
             result = My.Component.PreTest.IsPresentationActive(Resources, presentation)
             If Not result.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                FinTrace(Me.GetType.ToString, "PreTest")
+                Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
 
             'Forme Tag
             result = My.Component.PreTest.TagOk(Resources, presentation)
             If Not result.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                FinTrace(Me.GetType.ToString, "PreTest")
+                Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
 
             'Slide
             result = My.Component.PreTest.SlidesOk(Resources, presentation, 4)
             If Not result.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                FinTrace(Me.GetType.ToString, "PreTest")
+                Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
 
@@ -300,26 +300,26 @@ Friend Class AU2x6321
             'Etre sûr que la forme n'a pas été supprimée
             result = My.Component.PreTest.IsFormDeleted(Resources, presentation, 1, returnPicture, CType(0, MSO.MsoAutoShapeType))
             If Not result.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                FinTrace(Me.GetType.ToString, "PreTest")
+                Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
 
             'Etre sûr que la forme est groupée
             result = My.Component.PreTest.IsFormGrouped(Resources, presentation, 1, returnPicture)
             If Not result.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                FinTrace(Me.GetType.ToString, "PreTest")
+                Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
 
             'Tâches finales
             result = My.Component.PreTest.FinalTasks(Resources)
             If Not result.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                FinTrace(Me.GetType.ToString, "PreTest")
+                Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
 
         Catch ex As WindowsApplicationException
-            FinTrace(Me.GetType.ToString, "PreTest")
+            Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw
         Catch ex As Exception
             Dim nex As WindowsApplicationException
@@ -327,11 +327,11 @@ Friend Class AU2x6321
                 "Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
             nex.ErrorNumber = enuExceptionNumber.AU2x6321_PreTest_Error
             Trace.TraceError("Error : " & nex.ToString)
-            FinTrace(Me.GetType.ToString, "PreTest")
+            Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw nex
         End Try
 
-        FinTrace(Me.GetType.ToString, "PreTest")
+        Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
 
         Return MyBase.PreTest()
     End Function
@@ -345,7 +345,7 @@ Friend Class AU2x6321
     ''' <returns>Retourne l'état de préparation du test du projet.</returns>
     Public Overrides Function Test(ByRef result As Client.Plugin.Interfaces.AssignedUnit.Result) As Client.Plugin.Base.AssignedUnit.ReadyState
 
-        DebutTrace(Me.GetType.ToString, "Test")
+        Tools.Tracehelp.DebutTrace(Me.GetType.ToString, "Test")
 
         ' A new Result is assigned before the Try, so the caller's variable is replaced even when
         ' the check below throws.
@@ -358,7 +358,7 @@ Friend Class AU2x6321
             If presentation.Slides.Item(4).Shapes.Item(returnPicture.ShapeIndex).PictureFormat.CropTop = 0 Then
                 result.Score = 0
                 result.Message = CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_A")
-                FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
+                Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
                 ' A wrong answer is still a successful run. The step returns Ok, and the 0 score
                 ' carries the outcome.
                 Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
@@ -367,7 +367,7 @@ Friend Class AU2x6321
                 result.Message = Resources.HtmlWellDone
             End If
         Catch ex As WindowsApplicationException
-            FinTrace(Me.GetType.ToString, "Test")
+            Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test")
             Throw
         Catch ex As Exception
             Dim nex As WindowsApplicationException
@@ -375,11 +375,11 @@ Friend Class AU2x6321
                 "Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
             nex.ErrorNumber = enuExceptionNumber.AU2x6321_Test_Error
             Trace.TraceError("Error : " & nex.ToString)
-            FinTrace(Me.GetType.ToString, "Test")
+            Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test")
             Throw nex
         End Try
 
-        FinTrace(Me.GetType.ToString, "Test", "Ok")
+        Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
         Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
@@ -390,7 +390,7 @@ Friend Class AU2x6321
     ''' </summary>
     ''' <returns>Retourne l'état de préparation de la finition du test du projet.</returns>
     Public Overrides Function TestComplete() As Client.Plugin.Base.AssignedUnit.ReadyState
-        DebutTrace(Me.GetType.ToString, "TestComplete")
+        Tools.Tracehelp.DebutTrace(Me.GetType.ToString, "TestComplete")
 
         Try
             Dim result As Client.Plugin.Base.AssignedUnit.ReadyState
@@ -400,11 +400,11 @@ Friend Class AU2x6321
             If Not result.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' A Cancel from the common tasks still gets the offer to close files in the
                 ' Jalralor folders. Any other non-Ok result skips it.
-                If result.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Cancel Then
+                If result.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     'S'il le veut, on lui donne la possibilité de fermer les fichiers
                     Dim ret As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If Not ret.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                        FinTrace(Me.GetType.ToString, "TestComplete")
+                        Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return ret
                     End If
                 End If
@@ -412,7 +412,7 @@ Friend Class AU2x6321
                 'Récupérer paramètres
                 My.Component.TestComplete.RestoreParamApplication(userParameters)
 
-                FinTrace(Me.GetType.ToString, "TestComplete")
+                Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return result
             End If
 
@@ -426,7 +426,7 @@ Friend Class AU2x6321
             result = My.Component.TestComplete.CloseOtherFiles(Resources)
 
             If Not result.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                FinTrace(Me.GetType.ToString, "TestComplete")
+                Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return result
             End If
 
@@ -437,7 +437,7 @@ Friend Class AU2x6321
             result = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
 
             If Not result.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                FinTrace(Me.GetType.ToString, "TestComplete")
+                Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return result
             End If
 
@@ -448,11 +448,11 @@ Friend Class AU2x6321
             result = My.Component.TestComplete.FinalTasks(Resources, Paths)
 
             If Not result.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                FinTrace(Me.GetType.ToString, "TestComplete")
+                Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return result
             End If
         Catch ex As WindowsApplicationException
-            FinTrace(Me.GetType.ToString, "TestComplete")
+            Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw
         Catch ex As Exception
             Dim nex As WindowsApplicationException
@@ -460,7 +460,7 @@ Friend Class AU2x6321
                 "Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
             nex.ErrorNumber = enuExceptionNumber.AU2x6321_TestComplete_Error
             Trace.TraceError("Error : " & nex.ToString)
-            FinTrace(Me.GetType.ToString, "TestComplete")
+            Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw nex
         Finally
             ' This runs on every exit, including early returns and throws. The tag object is only
@@ -471,7 +471,7 @@ Friend Class AU2x6321
             returnPicture = Nothing
         End Try
 
-        FinTrace(Me.GetType.ToString, "TestComplete")
+        Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
 
         Return MyBase.TestComplete()
     End Function

@@ -102,14 +102,14 @@ Friend Class AU2x6401
 			vReturnValue = My.Component.PreInit.isApplicationInstalled(Resources)
 			' Each check returns its non-Ready state unchanged and ends the phase. FinTrace is
 			' called on every exit so each DebutTrace has a matching end.
-			If vReturnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If vReturnValue.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
 				Return vReturnValue
 			End If
 
 			'Check if there is dialogbox in application
 			vReturnValue = My.Component.PreInit.IsDialogBoxClosed(Resources)
-			If vReturnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If vReturnValue.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
 				Return vReturnValue
 			End If
@@ -124,7 +124,7 @@ Friend Class AU2x6401
 			vReturnValue = My.Component.PreInit.FinalTasks(Resources)
 			' userParameters has been filled by this point. Init and TestComplete both depend
 			' on it, so PreInit must run before them.
-			If vReturnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If vReturnValue.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
 				Return vReturnValue
 			End If
@@ -162,7 +162,7 @@ Friend Class AU2x6401
 		Try
 			'Common tasks
 			vReturnValue = My.Component.Init.CommonTasks(Resources, Paths)
-			If vReturnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If vReturnValue.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "Init")
 				Return vReturnValue
 			End If
@@ -174,7 +174,7 @@ Friend Class AU2x6401
 
 			' The destination name read here is also used to open the working file and to find
 			' it again in PreTest, so the three lookups must use the same key.
-			directoryInfo = New FileInfos(CType(Resources, ResourceManager).GetStringValue("File_SourceName_1"), CType(Resources, ResourceManager).GetStringValue("File_DestinationName_1"))
+			directoryInfo = New FileInfos(CType(Resources, Base.V1.ResourceManager).GetStringValue("File_SourceName_1"), CType(Resources, Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
 			folderInfos.FileInfosList.Add(directoryInfo)
 
 			'603194 COPY SOURCE FILE
@@ -184,7 +184,7 @@ Friend Class AU2x6401
 			My.Component.ApplicationManager.Application.Activate()
 
 			'603194 OPEN WORK FILE
-			presentation = My.Component.ApplicationManager.Application.Presentations.Open(Paths.WorkingFile(Resources, CType(Resources, ResourceManager).GetStringValue("File_DestinationName_1")))
+			presentation = My.Component.ApplicationManager.Application.Presentations.Open(Paths.WorkingFile(Resources, CType(Resources, Base.V1.ResourceManager).GetStringValue("File_DestinationName_1")))
 
 			'603194 WINDOWSTATE ON "MAXIMIZED"
 			If presentation IsNot Nothing Then
@@ -257,7 +257,7 @@ Friend Class AU2x6401
 			vReturnValue = My.Component.InitComplete.FinalTasks(Resources, Paths)
 			' The file is saved before this check so the tags are stored in the working file
 			' that PreTest reads back.
-			If vReturnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If vReturnValue.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
 				Return vReturnValue
 			End If
@@ -295,7 +295,7 @@ Friend Class AU2x6401
 
 			' Tâches communes
 			vReturnValue = My.Component.PreTest.CommonTasks(Resources)
-			If vReturnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If vReturnValue.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return vReturnValue
 			End If
@@ -304,22 +304,22 @@ Friend Class AU2x6401
 			My.Component.ApplicationManager.Activate(False)
 
 			' Récupérer la présentation
-			vReturnValue = My.Component.PreTest.GetPresentation(Resources, Paths, presentation, CType(Resources, ResourceManager).GetStringValue("File_DestinationName_1"))
-			If vReturnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			vReturnValue = My.Component.PreTest.GetPresentation(Resources, Paths, presentation, CType(Resources, Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+			If vReturnValue.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return vReturnValue
 			End If
 
 			' SpecS400 603194 Step 1.2: Active the presentation
 			vReturnValue = My.Component.PreTest.IsPresentationActive(Resources, presentation)
-			If vReturnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If vReturnValue.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return vReturnValue
 			End If
 
 			'Step 1.3 Check ActiveDocument TAG OK
 			vReturnValue = My.Component.PreTest.TagOk(Resources, presentation)
-			If vReturnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If vReturnValue.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return vReturnValue
 			End If
@@ -327,21 +327,21 @@ Friend Class AU2x6401
 			' SpecS400 603194 Step 1.4.2: Check the  slides count
 			vReturnValue = My.Component.PreTest.SlidesOk(Resources, presentation, 5)
 			' 5 is the slide count passed to the check.
-			If vReturnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If vReturnValue.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return vReturnValue
 			End If
 
 			' SpecS400 603194 Step 1.2: Check the New Shape added
 			vReturnValue = My.Component.PreTest.NewShapeInMask(Resources, 1, presentation, 4, 0, 0)
-			If vReturnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If vReturnValue.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return vReturnValue
 			End If
 
 			'Final Tasks
 			vReturnValue = My.Component.PreTest.FinalTasks(Resources)
-			If vReturnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If vReturnValue.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return vReturnValue
 			End If
@@ -386,9 +386,9 @@ Friend Class AU2x6401
 			' If no graph, then return ScorTest = 0 (E)
 			If graphs.Count = 0 Then
 				result.Score = 0
-				result.Message = CType(Resources, ResourceManager).GetStringValue("Html_Response_A")
+				result.Message = CType(Resources, Base.V1.ResourceManager).GetStringValue("Html_Response_A")
 				Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-				Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+				Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 			End If
 
 			' If more than one graph, then return ScorTest = 0 (A)
@@ -396,9 +396,9 @@ Friend Class AU2x6401
 				' Too many charts fail before tags are looked at, so a slide with one old and
 				' one new chart still scores 0.
 				result.Score = 0
-				result.Message = CType(Resources, ResourceManager).GetStringValue("Html_Response_B")
+				result.Message = CType(Resources, Base.V1.ResourceManager).GetStringValue("Html_Response_B")
 				Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-				Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+				Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 			End If
 
 			' Si pas de tag, alors retourner ScorTest = 0
@@ -417,9 +417,9 @@ Friend Class AU2x6401
 				' InitComplete ran. The learner added no chart, which scores 0 with the same
 				' message as an empty slide.
 				result.Score = 0
-				result.Message = CType(Resources, ResourceManager).GetStringValue("Html_Response_A")
+				result.Message = CType(Resources, Base.V1.ResourceManager).GetStringValue("Html_Response_A")
 				Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-				Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+				Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 			End If
 
 			'603194 SCORE 100
@@ -441,7 +441,7 @@ Friend Class AU2x6401
 		End Try
 		' Returns Ready directly, not MyBase.Test, on the success path.
 		Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-		Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+		Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 	End Function
 
 	'------------------------------------------------------------------------------
@@ -455,13 +455,13 @@ Friend Class AU2x6401
 		Try
 			' Tâches communes
 			vReturnValue = My.Component.TestComplete.CommonTasks(Resources)
-			If vReturnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If vReturnValue.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				' Only NotReady closes the files in the working and template folders. Every
 				' non-Ready state still restores the application settings before returning.
-				If vReturnValue.ReadyState = AssignedUnit.ReadyState.EnuReadyState.NotReady Then
+				If vReturnValue.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
 					Dim vReturnCloseAllFiles As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
 					vReturnCloseAllFiles = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-					If vReturnCloseAllFiles.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+					If vReturnCloseAllFiles.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 						Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
 						Return vReturnCloseAllFiles
 					End If
@@ -481,7 +481,7 @@ Friend Class AU2x6401
 			vReturnValue = My.Component.TestComplete.CloseOtherFiles(Resources)
 			' Presentation settings are restored before the working file is closed, and
 			' application settings only after the other files are closed.
-			If vReturnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If vReturnValue.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
 				Return vReturnValue
 			End If
@@ -491,7 +491,7 @@ Friend Class AU2x6401
 
 			'Closing PowerPoint next files
 			vReturnValue = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-			If vReturnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If vReturnValue.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
 				Return vReturnValue
 			End If
@@ -501,7 +501,7 @@ Friend Class AU2x6401
 
 			' Final Tasks
 			vReturnValue = My.Component.TestComplete.FinalTasks(Resources, Paths)
-			If vReturnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If vReturnValue.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
 				Return vReturnValue
 			End If

@@ -80,13 +80,13 @@ Friend Class AU2x6402
             ' CommonTasks touches it. A failed check returns its state and skips
             ' MyBase.PreInit.
             oReadyState = My.Component.PreInit.isApplicationInstalled(Resources)
-            If (oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If (oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return oReadyState
             End If
 
             oReadyState = My.Component.PreInit.IsDialogBoxClosed((Resources))
-            If (oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If (oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return oReadyState
             End If
@@ -97,7 +97,7 @@ Friend Class AU2x6402
             userParameters = My.Component.PreInit.SaveParamApplication((Resources))
 
             oReadyState = My.Component.PreInit.FinalTasks((Resources))
-            If (oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If (oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return oReadyState
             End If
@@ -128,7 +128,7 @@ Friend Class AU2x6402
         Try
             Dim oReadyState As AssignedUnit.ReadyState = My.Component.Init.CommonTasks(Resources, Paths)
 
-            If (oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If (oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "Init")
                 Return oReadyState
             End If
@@ -193,7 +193,7 @@ Friend Class AU2x6402
             My.Component.ApplicationManager.Application.CommandBars.ExecuteMso("FileSave")
 
             Dim oReadyState As AssignedUnit.ReadyState = My.Component.InitComplete.FinalTasks(Resources, Paths)
-            If (oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If (oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "InitComplete")
                 Return oReadyState
             End If
@@ -222,7 +222,7 @@ Friend Class AU2x6402
         Tracehelp.DebutTrace(Me.GetType().ToString, "PreTest")
         Try
             Dim oReadyState As AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks(Resources)
-            If (oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If (oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return oReadyState
             End If
@@ -231,45 +231,45 @@ Friend Class AU2x6402
             ' checked.
             My.Component.ApplicationManager.Activate(False)
             oReadyState = My.Component.PreTest.GetPresentation(Resources, Paths, presentation, Resources.GetStringValue("File_DestinationName_1"))
-            If (oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If (oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return oReadyState
             End If
 
             oReadyState = My.Component.PreTest.IsPresentationActive(Resources, presentation)
-            If (oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If (oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return oReadyState
             End If
 
             oReadyState = My.Component.PreTest.TagOk(Resources, presentation)
-            If (oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If (oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return oReadyState
             End If
 
             ' The working file must still hold 5 slides.
             oReadyState = My.Component.PreTest.SlidesOk(Resources, presentation, 5)
-            If (oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If (oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return oReadyState
             End If
 
 
             oReadyState = My.Component.PreTest.ObjectDeletedOrAdded(Resources, presentation, 4, "JALRALOR2", True, 1, Resources.GetBaseStringValue("Var_ObjectName1"))
-            If (oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If (oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Return oReadyState
             End If
 
 
             ' Checks the chart series before the final PreTest tasks.
             oReadyState = My.Component.PreTest.SeriesGraph(Resources, presentation, Paths)
-            If (oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If (oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Return oReadyState
             End If
 
             oReadyState = My.Component.PreTest.FinalTasks(Resources)
-            If (oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If (oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return oReadyState
             End If
@@ -306,7 +306,7 @@ Friend Class AU2x6402
                 If (Not oCommon.getSlideShowWindowPresentation(presentation) Is Nothing) Then
                     result.Message = Resources.GetStringValue("Html_Response_A")
                     Tracehelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_A")
-                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
 
                 ' ShapeRange is only read after this check confirms the selection holds
@@ -315,7 +315,7 @@ Friend Class AU2x6402
                     result.Score = 0
                     result.Message = Resources.GetStringValue("Html_Response_A")
                     Tracehelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_A")
-                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
 
                 ' The Identite tag is compared only when exactly one shape is selected. The
@@ -324,14 +324,14 @@ Friend Class AU2x6402
                     result.Score = 0
                     result.Message = Resources.GetStringValue("Html_Response_A")
                     Tracehelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_A")
-                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
 
             Catch ex As ArgumentOutOfRangeException
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_A")
                 Tracehelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_A")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End Try
 
             ' S'il n'y a eu aucune erreur
@@ -357,19 +357,19 @@ Friend Class AU2x6402
         Tracehelp.FinTrace(Me.GetType().ToString, "Test", "Ok")
         ' OK only means the phase ran. Wrong answers also return OK, and the grade is carried
         ' in result.Score.
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As AssignedUnit.ReadyState
         Tracehelp.DebutTrace(Me.GetType().ToString, "TestComplete")
         Try
             Dim oReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Resources)
-            If (oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If (oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 ' On KO, files in the working and template folders are closed first. If that
                 ' close fails, its state is returned instead of the KO.
-                If (oReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.KO) Then
+                If (oReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko) Then
                     Dim oCloseReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If (oCloseReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK) Then
+                    If (oCloseReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                         Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
                         Return oCloseReadyState
                     End If
@@ -388,7 +388,7 @@ Friend Class AU2x6402
             My.Component.TestComplete.CloseWorkingFile(Resources, 1)
 
             oReadyState = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If (oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If (oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return oReadyState
             End If
@@ -397,7 +397,7 @@ Friend Class AU2x6402
             My.Component.TestComplete.RestoreParamApplication(userParameters)
 
             oReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
-            If (oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If (oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return oReadyState
             End If
@@ -405,7 +405,7 @@ Friend Class AU2x6402
             My.Component.TestComplete.QuitAppForHiddenPresentation()
 
             oReadyState = My.Component.TestComplete.FinalTasks(Resources, Paths)
-            If (oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If (oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return oReadyState
             End If

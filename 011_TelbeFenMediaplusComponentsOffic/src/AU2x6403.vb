@@ -46,7 +46,7 @@ Friend Class AU2x6403 : Inherits AssignedUnitModel
 
             ' Each check returns its own non-Standard state at once. The base PreInit is reached
             ' only when every step returned Standard.
-            If PreInitReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Standard Then
+            If PreInitReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return PreInitReadyState
             End If
@@ -54,7 +54,7 @@ Friend Class AU2x6403 : Inherits AssignedUnitModel
             ' Vérifie si aucun boite de dialogue n'est active
             PreInitReadyState = My.Component.PreInit.IsDialogBoxClosed(Me.Resources)
 
-            If PreInitReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Standard Then
+            If PreInitReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return PreInitReadyState
             End If
@@ -71,7 +71,7 @@ Friend Class AU2x6403 : Inherits AssignedUnitModel
             'Tâches finales
             PreInitReadyState = My.Component.PreInit.FinalTasks(Me.Resources)
 
-            If PreInitReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Standard Then
+            If PreInitReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return PreInitReadyState
             End If
@@ -105,14 +105,14 @@ Friend Class AU2x6403 : Inherits AssignedUnitModel
             InitReadyState = My.Component.Init.CommonTasks(Me.Resources, _
                                                         Me.Paths)
 
-            If InitReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Standard Then
+            If InitReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Init")
                 Return InitReadyState
             End If
 
             FIS = New Client.Plugin.Base.Component.FolderInfos
             FIS.SourceFolder = Paths.SourceFilePath
-            FIS.DestinationFolder = Paths.WorkingFilePath(Me.Resources)
+            FIS.DestinationFolder = Paths.WorkingFolder(Me.Resources)
 
             FI = New Client.Plugin.Base.Component.FileInfos(Me.Resources.GetStringValue("File_SourceName_1"), Me.Resources.GetStringValue("File_DestinationName_1"))
             FIS.FileInfosList.Add(FI)
@@ -172,7 +172,7 @@ Friend Class AU2x6403 : Inherits AssignedUnitModel
             ' Tâches finales
             Dim InitCompleteReadyState As Client.Plugin.Base.AssignedUnit.ReadyState
             InitCompleteReadyState = My.Component.InitComplete.FinalTasks(Me.Resources, Me.Paths)
-            If InitCompleteReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Standard Then
+            If InitCompleteReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return InitCompleteReadyState
             End If
@@ -199,7 +199,7 @@ Friend Class AU2x6403 : Inherits AssignedUnitModel
             Dim PreTestReadyState As Client.Plugin.Base.AssignedUnit.ReadyState
             ' Tâches communes à tous les pretest
             PreTestReadyState = My.Component.PreTest.CommonTasks(Me.Resources)
-            If PreTestReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Standard Then
+            If PreTestReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return PreTestReadyState
             End If
@@ -209,7 +209,7 @@ Friend Class AU2x6403 : Inherits AssignedUnitModel
 
             'Obtention de la présentation
             PreTestReadyState = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, presentation, Me.Resources.GetStringValue("File_DestinationName_1"))
-            If PreTestReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Standard Then
+            If PreTestReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return PreTestReadyState
             End If
@@ -217,7 +217,7 @@ Friend Class AU2x6403 : Inherits AssignedUnitModel
             'Vérifie si la présentation est active
             PreTestReadyState = My.Component.PreTest.IsPresentationActive(Me.Resources, _
                                                                              presentation)
-            If PreTestReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Standard Then
+            If PreTestReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return PreTestReadyState
             End If
@@ -226,7 +226,7 @@ Friend Class AU2x6403 : Inherits AssignedUnitModel
             ' This check runs only after the working presentation is confirmed as the active one.
             PreTestReadyState = My.Component.PreTest.TagOk(Me.Resources, _
                                                         presentation)
-            If PreTestReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Standard Then
+            If PreTestReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return PreTestReadyState
             End If
@@ -235,7 +235,7 @@ Friend Class AU2x6403 : Inherits AssignedUnitModel
                                                            presentation, _
                                                            5)
 
-        If PreTestReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Standard Then
+        If PreTestReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Return PreTestReadyState
             End If
             ' Vérifie la présence de la forme JALRALOR2 sur la 4ème diapositive
@@ -247,14 +247,14 @@ Friend Class AU2x6403 : Inherits AssignedUnitModel
                                                                        1, _
                                                                        Me.Resources.GetBaseStringValue("Var_ObjectName1"))
 
-            If PreTestReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Standard Then
+            If PreTestReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Return PreTestReadyState
             End If
 
             'Tâches finales
             PreTestReadyState = My.Component.PreTest.FinalTasks(Me.Resources)
 
-            If PreTestReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Standard Then
+            If PreTestReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return PreTestReadyState
             End If
@@ -290,14 +290,14 @@ Friend Class AU2x6403 : Inherits AssignedUnitModel
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_B")
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Standard)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok)
             End If
 
             If GraphInformation.SsGraphType <> "standard" Then
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_B")
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Standard)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok)
             End If
 
             ' A chart of the right type and grouping with any count other than 3 gets
@@ -308,7 +308,7 @@ Friend Class AU2x6403 : Inherits AssignedUnitModel
                 ' "2".
                 result.Message = Me.Resources.GetStringValue("Html_Response_A").Replace("#1", GraphInformation.DataSeriesCount.ToString)
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Standard)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok)
             End If
 
             ' Full marks are reached only when all three checks pass.
@@ -328,7 +328,7 @@ Friend Class AU2x6403 : Inherits AssignedUnitModel
         End Try
 
         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Standard)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok)
     End Function
 #End Region
 
@@ -343,13 +343,13 @@ Friend Class AU2x6403 : Inherits AssignedUnitModel
             ' Tâches communes à tous les testcomplete
             TestCompleteReadyState = My.Component.TestComplete.CommonTasks(Me.Resources)
 
-            If TestCompleteReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Standard Then
+            If TestCompleteReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
 
                 'Erreur Bloquante : Fermer tous les fichiers
-                If TestCompleteReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Fatal Then
+                If TestCompleteReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ko Then
                     Dim CloseFilesReadyState As Client.Plugin.Base.AssignedUnit.ReadyState
-                    CloseFilesReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFilePath(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-                    If CloseFilesReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Standard Then
+                    CloseFilesReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+                    If CloseFilesReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return CloseFilesReadyState
                     End If
@@ -371,7 +371,7 @@ Friend Class AU2x6403 : Inherits AssignedUnitModel
             ' Fermer tous les fichiers
             TestCompleteReadyState = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
 
-            If TestCompleteReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Standard Then
+            If TestCompleteReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return TestCompleteReadyState
             End If
@@ -380,9 +380,9 @@ Friend Class AU2x6403 : Inherits AssignedUnitModel
             My.Component.TestComplete.RestoreParamApplication(Me.userParameters)
 
             ' Fermer tous les fichiers
-            TestCompleteReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFilePath(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+            TestCompleteReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
 
-            If TestCompleteReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Standard Then
+            If TestCompleteReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return TestCompleteReadyState
             End If
@@ -391,7 +391,7 @@ Friend Class AU2x6403 : Inherits AssignedUnitModel
 
             ' Tâches finales
             TestCompleteReadyState = My.Component.TestComplete.FinalTasks(Me.Resources, Me.Paths)
-            If TestCompleteReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Standard Then
+            If TestCompleteReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return TestCompleteReadyState
             End If
@@ -425,7 +425,7 @@ Friend Class AU2x6403 : Inherits AssignedUnitModel
         Dim xpnavXMLfile As Xml.XPath.XPathNavigator = Nothing
         Dim xpniterXMLfile As Xml.XPath.XPathNodeIterator = Nothing
         Dim xpniterSheets As Xml.XPath.XPathNodeIterator = Nothing
-        Dim sCopyFileName As String = String.Concat(Me.Paths.WorkingFilePath(Me.Resources), "\PowerPoint.xml")
+        Dim sCopyFileName As String = String.Concat(Me.Paths.WorkingFolder(Me.Resources), "\PowerPoint.xml")
         Dim GraphInformation As New GraphInformation
 
         Tools.Tracehelp.DebutTrace(Me.GetType.ToString, "GetGraphInformation")

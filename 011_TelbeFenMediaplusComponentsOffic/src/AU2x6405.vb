@@ -2,7 +2,7 @@ Imports TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit
 Imports TelbeFen.Mediaplus.Client.Plugin.Base.V1
 Imports TelbeFen.Mediaplus.Client.Plugin.Base.Component
 Imports TelbeFen.Mediaplus.Client.Plugin.Interfaces.AssignedUnit
-Imports TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component
+Imports TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component
 Imports TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.Tools
 Imports TelbeFen.Common.Exceptions
 
@@ -81,30 +81,30 @@ Friend Class AU2x6405
 
         Try
             'Tache Non exhaustive : Verifier si les applications necessaires a l'exercice sont installees
-            state = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.PreInit.isApplicationInstalled(Resources)
+            state = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.PreInit.isApplicationInstalled(Resources)
             ' The first non-Ready state ends the phase. Nothing after it runs, so no
             ' application settings are saved.
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return state
             End If
 
             'Tache non exhaustive : Verifier si aucune boite de dialogue n'est ouverte
-            state = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.PreInit.IsDialogBoxClosed(Resources)
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            state = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.PreInit.IsDialogBoxClosed(Resources)
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return state
             End If
 
             'Tache non exhaustive : Tache commune a toutes les unites d'apprentissage. 
-            TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.PreInit.CommonTasks(Resources.ApplicationProcessName, Resources, Paths)
+            TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.PreInit.CommonTasks(Resources.ApplicationProcessName, Resources, Paths)
 
             'Tache non exhaustive - Sauvegarde les parametres utilisateur de l'application
-            userParameters = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.PreInit.SaveParamApplication(Resources)
+            userParameters = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.PreInit.SaveParamApplication(Resources)
 
             'Tache non exhaustive - Effectue les dernieres verifications de la phase de pre-initialisation
-            state = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.PreInit.FinalTasks(Resources)
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            state = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.PreInit.FinalTasks(Resources)
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return state
             End If
@@ -146,8 +146,8 @@ Friend Class AU2x6405
 
         Try
             'Tache non exhaustive : taches communes à toutes les unites d'apprentissage.
-            Dim state As ReadyState = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.Init.CommonTasks(Resources, Paths)
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            Dim state As ReadyState = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.Init.CommonTasks(Resources, Paths)
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "Init")
                 Return state
             End If
@@ -182,10 +182,10 @@ Friend Class AU2x6405
                 ApplicationManager.Application.ActiveWindow.WindowState = Microsoft.Office.Interop.PowerPoint.PpWindowState.ppWindowMaximized
             End If
             'Tache non exhaustive : Enregistre les parametres propres a la presentation
-            TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.Init.SaveParamPresentation(userParameters)
+            TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.Init.SaveParamPresentation(userParameters)
 
             'Tache non exhaustive : Execute les dernieres actions afin de preparer au mieux l'utilisation de l'unite 
-            TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.Init.FinalTasks(Resources, Paths, userParameters)
+            TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.Init.FinalTasks(Resources, Paths, userParameters)
 
         Catch WinAppEx As WindowsApplicationException
             Tracehelp.FinTrace(Me.GetType.ToString, "Init")
@@ -221,20 +221,20 @@ Friend Class AU2x6405
 
         Try
             'Tâche non exhaustive : Tache commune a toutes les unites d'apprentissage.
-            TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.InitComplete.CommonTasks(presentation)
+            TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.InitComplete.CommonTasks(presentation)
 
             'Tâche non exhaustive - Passage en affichage normal et activation de la slide 4
-            TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.InitComplete.ActiveSlide(Microsoft.Office.Interop.PowerPoint.PpViewType.ppViewNormal, 4, True)
+            TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.InitComplete.ActiveSlide(Microsoft.Office.Interop.PowerPoint.PpViewType.ppViewNormal, 4, True)
 
             'Tâche non exhaustive - Associe aux objets de la slide 4 un tag d'Initialisation Complete
-            TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.InitComplete.TagShapes(ApplicationManager.Application.ActivePresentation, 4, False)
+            TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.InitComplete.TagShapes(ApplicationManager.Application.ActivePresentation, 4, False)
 
             'Sauvegarde de la tache d'initialisation Complete
             ApplicationManager.Application.CommandBars.ExecuteMso("FileSave")
 
             'Tache non exhaustive - Execute les dernieres actions afin de preparer au mieux l'utilisation de l'unite
-            Dim state As ReadyState = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.InitComplete.FinalTasks(Resources, Paths)
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            Dim state As ReadyState = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.InitComplete.FinalTasks(Resources, Paths)
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return state
             End If
@@ -270,8 +270,8 @@ Friend Class AU2x6405
 
         Try
             'Tache Non exhaustive : Verifier que l'application est toujours ouverte
-            Dim state As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.PreTest.CommonTasks(Resources)
-            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            Dim state As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.PreTest.CommonTasks(Resources)
+            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
@@ -280,50 +280,50 @@ Friend Class AU2x6405
             ApplicationManager.Activate(False)
 
             'Tâche non exhaustive - Recupere la presentation de travail
-            state = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.PreTest.GetPresentation(Resources, Paths, presentation, Resources.GetStringValue("File_DestinationName_1"))
-            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            state = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.PreTest.GetPresentation(Resources, Paths, presentation, Resources.GetStringValue("File_DestinationName_1"))
+            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
             'Tâche non exhaustive : S'assure que la presentation designee par la variable "presentation" est bien active.
-            state = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.PreTest.IsPresentationActive(Resources, presentation)
-            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            state = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.PreTest.IsPresentationActive(Resources, presentation)
+            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
             'Tache non exhaustive : Verifie les tags des objets de la presentation de travail
 
-            state = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.PreTest.TagOk(Resources, presentation)
-            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            state = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.PreTest.TagOk(Resources, presentation)
+            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
             'Tache non exhaustive : Verifie le nombre de slides de la presentation
-            state = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.PreTest.SlidesOk(Resources, presentation, 5)
-            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            state = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.PreTest.SlidesOk(Resources, presentation, 5)
+            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
             'Tache non exhaustive : S'assure que l'utilisateur n'a pas supprime ou ajoute d'objet a la slide 4
-            state = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.PreTest.ObjectDeletedOrAdded(Resources, presentation, 4, "JALRALOR2", True, 1, Resources.GetBaseStringValue("Var_ObjectName1"))
+            state = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.PreTest.ObjectDeletedOrAdded(Resources, presentation, 4, "JALRALOR2", True, 1, Resources.GetBaseStringValue("Var_ObjectName1"))
 
-            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return state
             End If
 
             'Tache non exhaustive : S'assure que la serie du graphique n'a pas été modifiée
-            state = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.PreTest.SeriesGraph(Resources, presentation, Paths)
-            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            state = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.PreTest.SeriesGraph(Resources, presentation, Paths)
+            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return state
             End If
 
             'Tache non exhaustive : Execute les dernieres actions de la phase de pre-test
-            Dim state2 As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.PreTest.FinalTasks(Resources)
-            If state2.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            Dim state2 As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.PreTest.FinalTasks(Resources)
+            If state2.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state2
             End If
@@ -377,7 +377,7 @@ Friend Class AU2x6405
                 result.Message = Resources.GetStringValue("Html_Response_A")
 
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
 
@@ -400,7 +400,7 @@ Friend Class AU2x6405
 
         'Tâche Non exhaustive : Signale la Fin du test dans le fichier texte
         Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New ReadyState(ReadyState.EnuReadyState.Ready)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
     End Function
 
 #End Region
@@ -418,58 +418,58 @@ Friend Class AU2x6405
 
         Try
             'Tache non exhaustive : Verification que l'application est bien ouverte
-            Dim state As ReadyState = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.TestComplete.CommonTasks(Resources)
+            Dim state As ReadyState = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.TestComplete.CommonTasks(Resources)
 
             ' Every non-Ready result from CommonTasks ends the phase here. Only NotReady first
             ' closes the files in the working and template folders. Application settings are
             ' restored in every case, but presentation settings are not restored on this path.
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
 
-                If state.ReadyState = ReadyState.EnuReadyState.NotReady Then
-                    Dim state2 As ReadyState = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If state2.ReadyState <> ReadyState.EnuReadyState.Ready Then
+                If state.ReadyState = ReadyState.EnuReadyState.Ko Then
+                    Dim state2 As ReadyState = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
+                    If state2.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return state2
                     End If
                 End If
 
-                TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.TestComplete.RestoreParamApplication(userParameters)
+                TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.TestComplete.RestoreParamApplication(userParameters)
 
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return state ' Retourne a l'appelant la valeur fournie par la methode CommonTasks.
             End If
 
             ' This runs before CloseWorkingFile, while the working presentation is still open.
-            TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.TestComplete.RestoreParamPresentation(userParameters)
+            TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.TestComplete.RestoreParamPresentation(userParameters)
 
             'Tache non exhaustive : Ferme le fichier de Travail (contenu dans WorkingFolder).
-            TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.TestComplete.CloseWorkingFile(Resources, 1)
+            TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.TestComplete.CloseWorkingFile(Resources, 1)
 
             'Tache non exhaustive : Ferme tout autre fichier ouvert par erreur.
-            state = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.TestComplete.CloseOtherFiles(Resources)
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            state = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.TestComplete.CloseOtherFiles(Resources)
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return state
             End If
 
             'Tache non exhaustive : Restaure les parametres propres au programme
 
-            TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.TestComplete.RestoreParamApplication(userParameters)
+            TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.TestComplete.RestoreParamApplication(userParameters)
 
             'Tache non exhaustive : Ferme tous les documents ouverts stockes dans les dossiers de travail et de modeles
-            state = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            state = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return state
             End If
 
 
             'Tache non exhaustive : Quitte l'application si elle ne contient plus que des presentations masquees
-            TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.TestComplete.QuitAppForHiddenPresentation()
+            TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.TestComplete.QuitAppForHiddenPresentation()
 
             'Tache non exhaustive : Dernieres taches avant la conclusion du testcomplete
-            state = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.TestComplete.FinalTasks(Resources, Paths)
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            state = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.TestComplete.FinalTasks(Resources, Paths)
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return state
             End If

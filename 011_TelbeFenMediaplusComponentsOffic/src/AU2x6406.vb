@@ -57,13 +57,13 @@ Friend Class AU2x6406
         Dim oRes As AssignedUnit.ReadyState
         Try
             oRes = My.Component.PreInit.isApplicationInstalled(Me.Resources)
-            If oRes.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK Then
+            If oRes.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return oRes
             End If
 
             oRes = My.Component.PreInit.IsDialogBoxClosed(Me.Resources)
-            If oRes.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK Then
+            If oRes.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return oRes
             End If
@@ -76,7 +76,7 @@ Friend Class AU2x6406
             Me.userParameters = My.Component.PreInit.SaveParamApplication(Me.Resources)
 
             oRes = My.Component.PreInit.FinalTasks(Me.Resources)
-            If oRes.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK Then
+            If oRes.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return oRes
             End If
@@ -101,7 +101,7 @@ Friend Class AU2x6406
         Try
             Dim oRes As AssignedUnit.ReadyState = My.Component.Init.CommonTasks(Me.Resources, Me.Paths)
 
-            If oRes.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK Then
+            If oRes.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "Init")
                 Return oRes
             End If
@@ -175,7 +175,7 @@ Friend Class AU2x6406
             Me.DeleteGraphModel()
 
             Dim oRes As AssignedUnit.ReadyState = My.Component.InitComplete.FinalTasks(Me.Resources, Me.Paths)
-            If oRes.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK Then
+            If oRes.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "InitComplete")
                 Return oRes
             End If
@@ -197,7 +197,7 @@ Friend Class AU2x6406
         Tracehelp.DebutTrace(Me.GetType().ToString, "PreTest")
         Try
             Dim oRes As AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks(Me.Resources)
-            If oRes.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK Then
+            If oRes.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return oRes
             End If
@@ -205,41 +205,41 @@ Friend Class AU2x6406
             My.Component.ApplicationManager.Activate(False)
 
             oRes = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, Me.presentation, Me.Resources.GetStringValue("File_DestinationName_1"))
-            If oRes.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK Then
+            If oRes.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return oRes
             End If
 
             oRes = My.Component.PreTest.IsPresentationActive(Me.Resources, Me.presentation)
-            If oRes.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK Then
+            If oRes.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return oRes
             End If
 
             oRes = My.Component.PreTest.TagOk(Me.Resources, Me.presentation)
-            If oRes.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK Then
+            If oRes.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return oRes
             End If
 
             oRes = My.Component.PreTest.SlidesOk(Me.Resources, Me.presentation, 5)
-            If oRes.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK Then
+            If oRes.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return oRes
             End If
 
             ' The check applies to slide 4, the slide that InitComplete activated and tagged.
             oRes = My.Component.PreTest.ObjectDeletedOrAdded(Me.Resources, Me.presentation, 4, "JALRALOR2", True, 1, Me.Resources.GetBaseStringValue("Var_ObjectName1"))
-            If oRes.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK Then
+            If oRes.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return oRes
             End If
 
             oRes = My.Component.PreTest.SeriesGraph(Me.Resources, Me.presentation, Me.Paths)
-            If oRes.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK Then
+            If oRes.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return oRes
             End If
 
             oRes = My.Component.PreTest.FinalTasks(Me.Resources)
-            If oRes.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK Then
+            If oRes.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return oRes
             End If
@@ -272,7 +272,7 @@ Friend Class AU2x6406
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_A")
                 Tracehelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_A")
-                Return New AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK)
+                Return New AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             result.Score = 100
@@ -288,22 +288,22 @@ Friend Class AU2x6406
             Throw exc
         End Try
         Tracehelp.FinTrace(Me.GetType().ToString, "Test", "Ok")
-        Return New AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK)
+        Return New AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As AssignedUnit.ReadyState
         Tracehelp.DebutTrace(Me.GetType().ToString, "TestComplete")
         Try
             Dim oRes As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Me.Resources)
-            If oRes.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK Then
+            If oRes.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' A plain error state is not enough here: only ReadyStateError also closes
                 ' files in the working and template folders. Every other non-OK state skips
                 ' that step. On this path, presentation settings are not restored, only
                 ' application settings.
-                If oRes.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateError Then
+                If oRes.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim oRes2 As AssignedUnit.ReadyState
                     oRes2 = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-                    If oRes2.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK Then
+                    If oRes2.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
                         Return oRes2
                     End If
@@ -323,7 +323,7 @@ Friend Class AU2x6406
             My.Component.TestComplete.CloseWorkingFile(Me.Resources, 1)
 
             oRes = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If oRes.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK Then
+            If oRes.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return oRes
             End If
@@ -331,7 +331,7 @@ Friend Class AU2x6406
             My.Component.TestComplete.RestoreParamApplication(Me.userParameters)
 
             oRes = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-            If oRes.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK Then
+            If oRes.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return oRes
             End If
@@ -343,7 +343,7 @@ Friend Class AU2x6406
             My.Component.TestComplete.QuitAppForHiddenPresentation()
 
             oRes = My.Component.TestComplete.FinalTasks(Me.Resources, Me.Paths)
-            If oRes.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK Then
+            If oRes.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return oRes
             End If

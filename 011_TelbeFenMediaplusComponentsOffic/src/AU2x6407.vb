@@ -75,14 +75,14 @@ Friend Class AU2x6407
 
             'Vérification de la présence de l'application MS PowerPoint
             oReadyState = My.Component.PreInit.isApplicationInstalled(Me.Resources)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return oReadyState
             End If
 
             'Vérification que aucune boite de dialogue is active
             oReadyState = My.Component.PreInit.IsDialogBoxClosed(Me.Resources)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return oReadyState
             End If
@@ -96,7 +96,7 @@ Friend Class AU2x6407
             'Taches de fins
             oReadyState = My.Component.PreInit.FinalTasks(Me.Resources)
 
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return oReadyState
             End If
@@ -134,7 +134,7 @@ Friend Class AU2x6407
         Try
             'Vérification de commence task 
             Dim oReadyState = My.Component.Init.CommonTasks(Me.Resources, Me.Paths)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "Init")
                 Return oReadyState
             End If
@@ -144,7 +144,7 @@ Friend Class AU2x6407
 
             'Copy du working file dans le working folder
             oFolderInfos.SourceFolder = Me.pioPaths.SourceFilePath
-            oFolderInfos.DestinationFolder = Me.pioPaths.WorkingFolder(Me.Resources)
+            oFolderInfos.DestinationFolder = Me.Paths.WorkingFolder(Me.Resources)
 
             Dim oFileInfos As FileInfos
             oFileInfos = New FileInfos(Me.Resources.GetStringValue("File_SourceName_1"), Me.Resources.GetStringValue("File_DestinationName_1"))
@@ -157,7 +157,7 @@ Friend Class AU2x6407
             My.Component.ApplicationManager.Application.Activate()
 
             'Ouverture des applications et  On recupere une presentation
-            Me.presentation = My.Component.ApplicationManager.Application.Presentations.Open(Me.pioPaths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), False, False)
+            Me.presentation = My.Component.ApplicationManager.Application.Presentations.Open(Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), False, False)
 
             ' The window is maximized only when Open returned a presentation.
             If Not Me.presentation Is Nothing Then
@@ -215,7 +215,7 @@ Friend Class AU2x6407
 
             'Taches de fin
             Dim oReadyState = My.Component.InitComplete.FinalTasks(Me.Resources, Me.Paths)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return oReadyState
             End If
@@ -253,7 +253,7 @@ Friend Class AU2x6407
 
             'Verification debut de preTest
             oReadyState = My.Component.PreTest.CommonTasks(Me.Resources)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oReadyState
             End If
@@ -262,42 +262,42 @@ Friend Class AU2x6407
 
             'Recuperation de la presentation a tester
             oReadyState = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, Me.presentation, Me.Resources.GetStringValue("File_DestinationName_1"))
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oReadyState
             End If
 
             'Verif que la presentation est active (avec le focus en 1ere position).
             oReadyState = My.Component.PreTest.IsPresentationActive(Me.Resources, Me.presentation)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oReadyState
             End If
 
             'Verif que la presentation a des tags
             oReadyState = My.Component.PreTest.TagOk(Me.Resources, Me.presentation)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oReadyState
             End If
 
             'Verif que les slides ont bien un layout correct
             oReadyState = My.Component.PreTest.SlidesOk(Me.Resources, Me.presentation, 5)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oReadyState
             End If
 
             'Verif que la premiere slide contient bien une et uniquement une forme dans le masque //
             oReadyState = My.Component.PreTest.NewShapeInMask(Me.Resources, 1, Me.presentation, 1, 0, 0)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oReadyState
             End If
 
             'Verification fin pretest
             oReadyState = My.Component.PreTest.FinalTasks(Me.Resources)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oReadyState
             End If
@@ -362,14 +362,14 @@ Friend Class AU2x6407
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_A")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             If iShapeId > 1 Then
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_B")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             result.Score = 100
@@ -390,7 +390,7 @@ Friend Class AU2x6407
         ' earlier with their own trace tag.
         Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
 
-        Return New ReadyState(ReadyState.EnuReadyState.Ready)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
     End Function
 
     '*************************************************************************************
@@ -408,11 +408,11 @@ Friend Class AU2x6407
             ' application settings. Any other state closes every file in the working and template
             ' folders first. If that close fails, its state is returned and the settings are not
             ' restored.
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 'Fermeture de la presenttaion en cas d'erreur
-                If oReadyState.ReadyState <> ReadyState.EnuReadyState.Information Then
+                If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                     Dim oReturnCloseFichier As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-                    If oReturnCloseFichier.ReadyState <> ReadyState.EnuReadyState.Ready Then
+                    If oReturnCloseFichier.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return oReturnCloseFichier
                     End If
@@ -432,7 +432,7 @@ Friend Class AU2x6407
 
             'Fermeture des fichier suplementaires 
             oReadyState = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return oReadyState
             End If
@@ -442,7 +442,7 @@ Friend Class AU2x6407
 
             'Fermeture des fichier Presentations du WorkingFolder et TemplateFolder
             oReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return oReadyState
             End If
@@ -452,7 +452,7 @@ Friend Class AU2x6407
 
             'Taches de fin de TestComplete 
             oReadyState = My.Component.TestComplete.FinalTasks(Me.Resources, Me.Paths)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return oReadyState
             End If

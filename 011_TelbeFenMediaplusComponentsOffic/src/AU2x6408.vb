@@ -77,40 +77,38 @@ Friend Class AU2x6408
 #End If
 
         Try
-            With My.Component.PreInit
                 Dim oRs As ReadyState
 
-                oRs = .isApplicationInstalled(Me.Resources)
+                oRs = My.Component.PreInit.isApplicationInstalled(Me.Resources)
                 ' Checks run in order: application installed, then no dialog box open. The first
                 ' non-Ok state is returned, and the application settings are not saved.
-                If oRs.ReadyState <> TypeReadyState.Ok Then
+                If oRs.ReadyState <> ReadyState.EnuReadyState.Ok Then
 #If TRACE Then
                     tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
 #End If
                     Return oRs
                 End If
 
-                oRs = .IsDialogBoxClosed(Me.Resources)
-                If oRs.ReadyState <> TypeReadyState.Ok Then
+                oRs = My.Component.PreInit.IsDialogBoxClosed(Me.Resources)
+                If oRs.ReadyState <> ReadyState.EnuReadyState.Ok Then
 #If TRACE Then
                     tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
 #End If
                     Return (oRs)
                 End If
 
-                .CommonTasks(Me.Resources.ApplicationProcessName, Me.Resources, Me.Paths, Nothing)
+                My.Component.PreInit.CommonTasks(Me.Resources.ApplicationProcessName, Me.Resources, Me.Paths, Nothing)
                 ' The settings saved here are restored in TestComplete. If a check above returns
                 ' early, userParameters stays Nothing.
-                Me.userParameters = .SaveParamApplication(Me.Resources)
+                Me.userParameters = My.Component.PreInit.SaveParamApplication(Me.Resources)
 
-                oRs = .FinalTasks(Me.Resources)
-                If oRs.ReadyState <> TypeReadyState.Ok Then
+                oRs = My.Component.PreInit.FinalTasks(Me.Resources)
+                If oRs.ReadyState <> ReadyState.EnuReadyState.Ok Then
 #If TRACE Then
                     tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
 #End If
                     Return oRs
                 End If
-            End With
 
         Catch ex As WindowsApplicationException
 #If TRACE Then
@@ -159,11 +157,10 @@ Friend Class AU2x6408
         Dim oInfosFichier As FileInfos
 
         Try
-            With My.Component.Init
                 Dim oRs As ReadyState
 
-                oRs = .CommonTasks(Me.Resources, Me.Paths)
-                If oRs.ReadyState <> TypeReadyState.Ok Then
+                oRs = My.Component.Init.CommonTasks(Me.Resources, Me.Paths)
+                If oRs.ReadyState <> ReadyState.EnuReadyState.Ok Then
 #If TRACE Then
                     tracehelp.FinTrace(Me.GetType.ToString, "Init")
 #End If
@@ -193,11 +190,10 @@ Friend Class AU2x6408
 
 
                 'Pour chaque application modifier le param d'application avec le sauvegarde du param user
-                .SaveParamPresentation(Me.userParameters)
+                My.Component.Init.SaveParamPresentation(Me.userParameters)
 
-                .FinalTasks(Me.Resources, Me.Paths, Me.userParameters)
+                My.Component.Init.FinalTasks(Me.Resources, Me.Paths, Me.userParameters)
 
-            End With
 
         Catch ex As WindowsApplicationException
 #If TRACE Then
@@ -249,12 +245,11 @@ Friend Class AU2x6408
         tracehelp.DebutTrace(Me.GetType.ToString, "InitComplete")
 #End If
         Try
-            With My.Component.InitComplete
-                .CommonTasks(Me.presentation)
+                My.Component.InitComplete.CommonTasks(Me.presentation)
                 'Selectionner le mode Normal et activer la diapo 2
-                .ActiveSlide(ppViewNormal, 2, True)
+                My.Component.InitComplete.ActiveSlide(ppViewNormal, 2, True)
                 ' tagger les objets de la diapo 2
-                .TagShapes(Me.presentation, 2, False)
+                My.Component.InitComplete.TagShapes(Me.presentation, 2, False)
 
                 Dim oRs As ReadyState
 
@@ -267,15 +262,14 @@ Friend Class AU2x6408
                 'enregistrer
                 My.Component.ApplicationManager.Application.CommandBars.ExecuteMso("FileSave")
 
-                oRs = .FinalTasks(Me.Resources, Me.Paths)
-                If oRs.ReadyState <> TypeReadyState.Ok Then
+                oRs = My.Component.InitComplete.FinalTasks(Me.Resources, Me.Paths)
+                If oRs.ReadyState <> ReadyState.EnuReadyState.Ok Then
 #If TRACE Then
                     tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
 #End If
                     Return oRs
                 End If
 
-            End With
 
         Catch ex As WindowsApplicationException
 #If TRACE Then
@@ -310,12 +304,11 @@ Friend Class AU2x6408
 #End If
 
         Try
-            With My.Component.PreTest
                 Dim oRs As ReadyState
 
-                oRs = .CommonTasks(Me.Resources)
+                oRs = My.Component.PreTest.CommonTasks(Me.Resources)
                 ' Each check returns the first non-Ok state, and the checks after it are skipped.
-                If oRs.ReadyState <> TypeReadyState.Ok Then
+                If oRs.ReadyState <> ReadyState.EnuReadyState.Ok Then
 #If TRACE Then
                     tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
 #End If
@@ -326,55 +319,54 @@ Friend Class AU2x6408
 
                 ' Finds the working presentation again by its destination file name before the
                 ' checks below use Me.presentation.
-                oRs = .GetPresentation(Me.Resources, Me.Paths, Me.presentation, Me.Resources.GetStringValue("File_DestinationName_1"))
-                If oRs.ReadyState <> TypeReadyState.Ok Then
+                oRs = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, Me.presentation, Me.Resources.GetStringValue("File_DestinationName_1"))
+                If oRs.ReadyState <> ReadyState.EnuReadyState.Ok Then
 #If TRACE Then
                     tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
 #End If
                     Return oRs
                 End If
 
-                oRs = .IsPresentationActive(Me.Resources, Me.presentation)
-                If oRs.ReadyState <> TypeReadyState.Ok Then
+                oRs = My.Component.PreTest.IsPresentationActive(Me.Resources, Me.presentation)
+                If oRs.ReadyState <> ReadyState.EnuReadyState.Ok Then
 #If TRACE Then
                     tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
 #End If
                     Return oRs
                 End If
 
-                oRs = .TagOk(Me.Resources, Me.presentation)
-                If oRs.ReadyState <> TypeReadyState.Ok Then
+                oRs = My.Component.PreTest.TagOk(Me.Resources, Me.presentation)
+                If oRs.ReadyState <> ReadyState.EnuReadyState.Ok Then
 #If TRACE Then
                     tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
 #End If
                     Return oRs
                 End If
 
-                oRs = .SlidesOk(Me.Resources, Me.presentation, 5)
-                If oRs.ReadyState <> TypeReadyState.Ok Then
+                oRs = My.Component.PreTest.SlidesOk(Me.Resources, Me.presentation, 5)
+                If oRs.ReadyState <> ReadyState.EnuReadyState.Ok Then
 #If TRACE Then
                     tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
 #End If
                     Return oRs
                 End If
 
-                oRs = .NewShapeInMask(Me.Resources, 1, Me.presentation, 2, 0, 0)
-                If oRs.ReadyState <> TypeReadyState.Ok Then
+                oRs = My.Component.PreTest.NewShapeInMask(Me.Resources, 1, Me.presentation, 2, 0, 0)
+                If oRs.ReadyState <> ReadyState.EnuReadyState.Ok Then
 #If TRACE Then
                     tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
 #End If
                     Return oRs
                 End If
 
-                oRs = .FinalTasks(Me.Resources)
-                If oRs.ReadyState <> TypeReadyState.Ok Then
+                oRs = My.Component.PreTest.FinalTasks(Me.Resources)
+                If oRs.ReadyState <> ReadyState.EnuReadyState.Ok Then
 #If TRACE Then
                     tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
 #End If
                     Return oRs
                 End If
 
-            End With
 
         Catch ex As WindowsApplicationException
 #If TRACE Then
@@ -428,7 +420,7 @@ Friend Class AU2x6408
 #If TRACE Then
                 tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
 #End If
-                Return New ReadyState(TypeReadyState.Ok)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
 
 
@@ -439,7 +431,7 @@ Friend Class AU2x6408
 #If TRACE Then
                 tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
 #End If
-                Return New ReadyState(TypeReadyState.Ok)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
             Else
 
@@ -469,7 +461,7 @@ Friend Class AU2x6408
 #If TRACE Then
                     tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
 #End If
-                    Return New ReadyState(TypeReadyState.Ok)
+                    Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
                 End If
 
@@ -483,7 +475,7 @@ Friend Class AU2x6408
 #If TRACE Then
                     tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
 #End If
-                    Return New ReadyState(TypeReadyState.Ok)
+                    Return New ReadyState(ReadyState.EnuReadyState.Ok)
                 End If
 
                 'Presence de 3 colonnes
@@ -493,7 +485,7 @@ Friend Class AU2x6408
 #If TRACE Then
                     tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
 #End If
-                    Return New ReadyState(TypeReadyState.Ok)
+                    Return New ReadyState(ReadyState.EnuReadyState.Ok)
                 End If
 
                 ' This is the only path that gives 100. Every failed check gives 0, with no
@@ -524,7 +516,7 @@ Friend Class AU2x6408
 #If TRACE Then
         tracehelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
 #End If
-        Return New ReadyState(TypeReadyState.Ok)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -537,19 +529,18 @@ Friend Class AU2x6408
 #End If
 
         Try
-            With My.Component.TestComplete
                 Dim oRs As ReadyState
 
-                oRs = .CommonTasks(Me.Resources)
+                oRs = My.Component.TestComplete.CommonTasks(Me.Resources)
 
-                If oRs.ReadyState <> TypeReadyState.Ok Then
+                If oRs.ReadyState <> ReadyState.EnuReadyState.Ok Then
                     ' On Not_Ok, files in the working and template folders are closed before the
                     ' application settings are restored. If that close fails, its state is
                     ' returned and the settings are not restored. On this path the presentation
                     ' settings are never restored.
-                    If oRs.ReadyState = TypeReadyState.Not_Ok Then
-                        Dim orsChild = .CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)  ' Utilisation de Component.TestComplete(comme dans Word) pour corriger le bug #5757
-                        If orsChild.ReadyState <> TypeReadyState.Ok Then
+                    If oRs.ReadyState = ReadyState.EnuReadyState.Ko Then
+                        Dim orsChild = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)  ' Utilisation de Component.TestComplete(comme dans Word) pour corriger le bug #5757
+                        If orsChild.ReadyState <> ReadyState.EnuReadyState.Ok Then
 #If TRACE Then
                             tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
 #End If
@@ -557,7 +548,7 @@ Friend Class AU2x6408
                         End If
                     End If
 
-                    .RestoreParamApplication(Me.userParameters)
+                    My.Component.TestComplete.RestoreParamApplication(Me.userParameters)
 
 #If TRACE Then
                     tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
@@ -567,12 +558,12 @@ Friend Class AU2x6408
 
                 ' Presentation settings are restored while the working file is still open; it is
                 ' closed right after.
-                .RestoreParamPresentation(Me.userParameters)
+                My.Component.TestComplete.RestoreParamPresentation(Me.userParameters)
 
-                .CloseWorkingFile(Me.Resources, 1)
+                My.Component.TestComplete.CloseWorkingFile(Me.Resources, 1)
 
-                oRs = .CloseOtherFiles(Me.Resources)
-                If oRs.ReadyState <> TypeReadyState.Ok Then
+                oRs = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
+                If oRs.ReadyState <> ReadyState.EnuReadyState.Ok Then
 #If TRACE Then
                     tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
 #End If
@@ -581,10 +572,10 @@ Friend Class AU2x6408
 
 
                 'Restaurer les paramètres utilisateur de l'application
-                .RestoreParamApplication(Me.userParameters)
+                My.Component.TestComplete.RestoreParamApplication(Me.userParameters)
 
-                oRs = .CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-                If oRs.ReadyState <> TypeReadyState.Ok Then
+                oRs = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+                If oRs.ReadyState <> ReadyState.EnuReadyState.Ok Then
 #If TRACE Then
                     tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
 #End If
@@ -592,17 +583,16 @@ Friend Class AU2x6408
                 End If
 
                 'Quitter l'application que si pas de fenetre visible, note pour les tests 
-                .QuitAppForHiddenPresentation()
+                My.Component.TestComplete.QuitAppForHiddenPresentation()
 
-                oRs = .FinalTasks(Me.Resources, Me.Paths)
-                If oRs.ReadyState <> TypeReadyState.Ok Then
+                oRs = My.Component.TestComplete.FinalTasks(Me.Resources, Me.Paths)
+                If oRs.ReadyState <> ReadyState.EnuReadyState.Ok Then
 #If TRACE Then
                     tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
 #End If
                     Return oRs
                 End If
 
-            End With
 
         Catch ex As WindowsApplicationException
 #If TRACE Then

@@ -60,13 +60,13 @@ Friend Class AU2x6409
         Try
             Dim R As AssignedUnit.ReadyState
             R = My.Component.PreInit.isApplicationInstalled(Resources)
-            If R.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ok Then
+            If R.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return R
             End If
 
             R = My.Component.PreInit.IsDialogBoxClosed(Resources)
-            If R.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ok Then
+            If R.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return R
             End If
@@ -79,7 +79,7 @@ Friend Class AU2x6409
 
             R = My.Component.PreInit.FinalTasks(Resources)
 
-            If R.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ok Then
+            If R.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return R
             End If
@@ -128,7 +128,7 @@ Friend Class AU2x6409
             Dim R As AssignedUnit.ReadyState
 
             R = My.Component.Init.CommonTasks(Resources, Paths)
-            If R.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ok Then
+            If R.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Init")
                 Return R
             End If
@@ -215,7 +215,7 @@ Friend Class AU2x6409
 
             R = My.Component.InitComplete.FinalTasks(Resources, Paths)
 
-            If R.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ok Then
+            If R.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return R
             End If
@@ -259,7 +259,7 @@ Friend Class AU2x6409
             Dim R As AssignedUnit.ReadyState
             R = My.Component.PreTest.CommonTasks(Resources)
 
-            If R.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ok Then
+            If R.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return R
             End If
@@ -268,44 +268,44 @@ Friend Class AU2x6409
             ' runs only after all of them pass.
             My.Component.ApplicationManager.Activate(False)
             R = My.Component.PreTest.GetPresentation(Resources, Paths, presentation, Resources.GetStringValue("File_DestinationName_1"))
-            If R.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ok Then
+            If R.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return R
             End If
 
             R = My.Component.PreTest.IsPresentationActive(Resources, presentation)
-            If R.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ok Then
+            If R.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return R
             End If
 
             R = My.Component.PreTest.TagOk(Resources, presentation)
-            If R.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ok Then
+            If R.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return R
             End If
 
             R = My.Component.PreTest.SlidesOk(Resources, presentation, 5)
-            If R.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ok Then
+            If R.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return R
             End If
 
             R = My.Component.PreTest.ObjectDeletedOrAdded(Resources, presentation, 2, "JALRALOR2", True, 1, Resources.GetBaseStringValue("Var_ObjectName2"))
 
-            If R.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ok Then
+            If R.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return R
             End If
 
             R = My.Component.PreTest.isTableOk(Resources, presentation, 2, 2, 3, 4)
 
-            If R.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ok Then
+            If R.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return R
             End If
 
             R = My.Component.PreTest.FinalTasks(Resources)
 
-            If R.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ok Then
+            If R.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return R
             End If
@@ -369,7 +369,7 @@ Friend Class AU2x6409
                 result.Message = Resources.GetStringValue("Html_Response_A")
 
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_A")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ok)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             Else
 
                 result.Score = 100
@@ -409,7 +409,7 @@ Friend Class AU2x6409
         End Try
 
         Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ok)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
 #End Region
 
@@ -425,13 +425,13 @@ Friend Class AU2x6409
 
             R = My.Component.TestComplete.CommonTasks(Resources)
 
-            If R.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ok Then
+            If R.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' When the prerequisite fails, the files in the working and template folders are
                 ' closed first. Application settings are then restored before R is returned.
                 ' Presentation settings are not restored on this path.
-                If R.ReadyState = AssignedUnit.ReadyState.EnuReadyState.prerequisiteKo Then
+                If R.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim ReturnCode As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If ReturnCode.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ok Then
+                    If ReturnCode.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return ReturnCode
                     End If
@@ -451,7 +451,7 @@ Friend Class AU2x6409
 
             ' seulement 1 action de fermeture du fichier de travail (dans Tasks\CloseWorkingFile)
             ' imposé par le code pour le retour html
-            If R.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ok Then
+            If R.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return R
             End If
@@ -461,7 +461,7 @@ Friend Class AU2x6409
             My.Component.TestComplete.RestoreParamApplication(userParameters)
 
             R = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
-            If R.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ok Then
+            If R.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return R
             End If
@@ -471,7 +471,7 @@ Friend Class AU2x6409
 
             R = My.Component.TestComplete.FinalTasks(Resources, Paths)
 
-            If R.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ok Then
+            If R.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return R
             End If

@@ -76,19 +76,19 @@ Friend Class AU2x6410
 #Region "Pre Initialisation"
 
     Public Overrides Function PreInit() As AssignedUnit.ReadyState
-        Call DebutTrace(Me.GetType.ToString, "PreInit")
+        Call Tools.Tracehelp.DebutTrace(Me.GetType.ToString, "PreInit")
 
         Try
             'Vérifier Presence Office
             Dim oReadyState As AssignedUnit.ReadyState = My.Component.PreInit.isApplicationInstalled(Resources)
             If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Every return path calls FinTrace so that it pairs with the DebutTrace above.
-                Call FinTrace(Me.GetType.ToString, "PreInit") : Return oReadyState
+                Call Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit") : Return oReadyState
             End If
 
             oReadyState = My.Component.PreInit.IsDialogBoxClosed(Resources)
             If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                Call FinTrace(Me.GetType.ToString, "PreInit") : Return oReadyState
+                Call Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit") : Return oReadyState
             End If
 
             My.Component.PreInit.CommonTasks(Resources.ApplicationProcessName, Resources, Paths, Nothing)
@@ -98,22 +98,22 @@ Friend Class AU2x6410
 
             oReadyState = My.Component.PreInit.FinalTasks(Resources)
             If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                Call FinTrace(Me.GetType.ToString, "PreInit") : Return oReadyState
+                Call Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit") : Return oReadyState
             End If
 
         Catch ex As WindowsApplicationException
             ' Exceptions already numbered are rethrown unchanged. Any other exception is wrapped
             ' with this stage's number.
-            Call FinTrace(Me.GetType.ToString, "PreInit")
+            Call Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
             Throw
         Catch ex As Exception
             Dim exc As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex) With {.ErrorNumber = enuExceptionNumber.AU2x6410_PreInit_Error}
             Trace.TraceError("Error : " & exc.ToString())
-            Call FinTrace(Me.GetType.ToString, "PreInit")
+            Call Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
             Throw exc
         End Try
 
-        Call FinTrace(Me.GetType.ToString, "PreInit")
+        Call Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
         ' The base stage is reached only when every check above returned Ok.
         Return MyBase.PreInit()
     End Function
@@ -124,14 +124,14 @@ Friend Class AU2x6410
 
 
     Public Overrides Function Init() As AssignedUnit.ReadyState
-        Call DebutTrace(Me.GetType.ToString, "Init")
+        Call Tools.Tracehelp.DebutTrace(Me.GetType.ToString, "Init")
         Dim cFiles As FileInfos
         Dim cFolders As FolderInfos
 
         Try
             Dim oReadyState As AssignedUnit.ReadyState = My.Component.Init.CommonTasks(Resources, Paths)
             If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                Call FinTrace(Me.GetType.ToString, "Init") : Return oReadyState
+                Call Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Init") : Return oReadyState
             End If
 
             cFolders = New FolderInfos
@@ -158,19 +158,19 @@ Friend Class AU2x6410
             My.Component.Init.FinalTasks(Resources, Paths, userParameters)
 
         Catch exc1 As WindowsApplicationException
-            Call FinTrace(Me.GetType.ToString, "Init")
+            Call Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Init")
             Throw
         Catch ex As Exception
             Dim oExc As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex) With {.ErrorNumber = enuExceptionNumber.AU2x6410_Init_Error}
             Trace.TraceError("Error : " & oExc.ToString())
-            Call FinTrace(Me.GetType.ToString, "Init")
+            Call Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Init")
             Throw oExc
         Finally
             cFolders = Nothing
             cFiles = Nothing
 
         End Try
-        Call FinTrace(Me.GetType.ToString, "Init")
+        Call Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Init")
 
         Return MyBase.Init()
     End Function
@@ -180,7 +180,7 @@ Friend Class AU2x6410
 #Region "Initialisation complete"
 
     Public Overrides Function InitComplete() As AssignedUnit.ReadyState
-        Call DebutTrace(Me.GetType.ToString, "InitComplete")
+        Call Tools.Tracehelp.DebutTrace(Me.GetType.ToString, "InitComplete")
 
         Try
             My.Component.InitComplete.CommonTasks(presentation)
@@ -195,20 +195,20 @@ Friend Class AU2x6410
 
             Dim oReadyState As AssignedUnit.ReadyState = My.Component.InitComplete.FinalTasks(Resources, Paths)
             If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                Call FinTrace(Me.GetType.ToString, "InitComplete") : Return oReadyState
+                Call Tools.Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete") : Return oReadyState
             End If
 
         Catch ex As WindowsApplicationException
-            Call FinTrace(Me.GetType.ToString, "InitComplete")
+            Call Tools.Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
             Throw
         Catch ex As Exception
             Dim exc As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex) With {.ErrorNumber = enuExceptionNumber.AU2x6410_InitComplete_Error}
             Trace.TraceError("Error : " & exc.ToString())
-            Call FinTrace(Me.GetType.ToString, "InitComplete")
+            Call Tools.Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
             Throw exc
         End Try
 
-        Call FinTrace(Me.GetType.ToString, "InitComplete")
+        Call Tools.Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
         Return MyBase.InitComplete()
     End Function
 
@@ -216,33 +216,33 @@ Friend Class AU2x6410
 
 #Region "Pré Correction"
     Public Overrides Function PreTest() As AssignedUnit.ReadyState
-        Call DebutTrace(Me.GetType.ToString, "PreTest")
+        Call Tools.Tracehelp.DebutTrace(Me.GetType.ToString, "PreTest")
 
         Try
             Dim oReadyState As AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks(Resources)
             If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                Call FinTrace(Me.GetType.ToString, "PreTest") : Return oReadyState
+                Call Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest") : Return oReadyState
             End If
 
             My.Component.ApplicationManager.Activate(False)
 
             oReadyState = My.Component.PreTest.GetPresentation(Resources, Paths, presentation, Resources.GetStringValue("File_DestinationName_1"))
             If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                Call FinTrace(Me.GetType.ToString, "PreTest") : Return oReadyState
+                Call Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest") : Return oReadyState
             End If
             oReadyState = My.Component.PreTest.IsPresentationActive(Resources, presentation)
             If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                Call FinTrace(Me.GetType.ToString, "PreTest") : Return oReadyState
+                Call Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest") : Return oReadyState
             End If
 
             oReadyState = My.Component.PreTest.TagOk(Resources, presentation)
             If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                Call FinTrace(Me.GetType.ToString, "PreTest") : Return oReadyState
+                Call Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest") : Return oReadyState
             End If
 
             oReadyState = My.Component.PreTest.SlidesOk(Resources, presentation, 5)
             If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                Call FinTrace(Me.GetType.ToString, "PreTest") : Return oReadyState
+                Call Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest") : Return oReadyState
             End If
 
             oReadyState = My.Component.PreTest.ObjectDeletedOrAdded(Resources, presentation, 2, "JALRALOR2", True, 1, Resources.GetBaseStringValue("Var_ObjectName2"))
@@ -252,21 +252,21 @@ Friend Class AU2x6410
 
             oReadyState = My.Component.PreTest.FinalTasks(Resources)
             If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                Call FinTrace(Me.GetType.ToString, "PreTest") : Return oReadyState
+                Call Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest") : Return oReadyState
             End If
 
 
         Catch ex As WindowsApplicationException
-            Call FinTrace(Me.GetType.ToString, "PreTest")
+            Call Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw
         Catch ex As Exception
             Dim oExc As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex) With {.ErrorNumber = enuExceptionNumber.AU2x6410_PreTest_Error}
             Trace.TraceError("Error : " & oExc.ToString())
-            Call FinTrace(Me.GetType.ToString, "PreTest")
+            Call Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw oExc
         End Try
 
-        Call FinTrace(Me.GetType.ToString, "PreTest")
+        Call Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return MyBase.PreTest()
     End Function
 
@@ -281,7 +281,7 @@ Friend Class AU2x6410
         Dim oAnalyseGraphState As AnalyseGraphState
         Dim oTag As New Tag
 
-        Call DebutTrace(Me.GetType.ToString, "Test")
+        Call Tools.Tracehelp.DebutTrace(Me.GetType.ToString, "Test")
         ' A new result is assigned before any check, so the caller receives a fresh object even
         ' when an exception is thrown.
         result = New Client.Plugin.Interfaces.AssignedUnit.Result
@@ -299,14 +299,14 @@ Friend Class AU2x6410
             If oAnalyseGraphState = AnalyseGraphState.NotCorrect Or oAnalyseGraphState = AnalyseGraphState.NoBiseauEffect Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B")
-                Call FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
+                Call Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             If oAnalyseGraphState = AnalyseGraphState.NotCorrectBiseauEffect Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_C")
-                Call FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
+                Call Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
@@ -317,7 +317,7 @@ Friend Class AU2x6410
                     If oCell.Shape.TextFrame.VerticalAnchor <> MsoVerticalAnchor.msoAnchorMiddle Then
                         result.Score = 0
                         result.Message = Resources.GetStringValue("Html_Response_A")
-                        Call FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
+                        Call Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
                         Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                     End If
                 Next oCell
@@ -329,12 +329,12 @@ Friend Class AU2x6410
             result.Message = Resources.HtmlWellDone
 
         Catch ex As WindowsApplicationException
-            Call FinTrace(Me.GetType.ToString, "Test")
+            Call Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test")
             Throw
         Catch ex As Exception
             Dim exc As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex) With {.ErrorNumber = enuExceptionNumber.AU2x6410_Test_Error}
             Trace.TraceError("Error : " & exc.ToString())
-            Call FinTrace(Me.GetType.ToString, "Test")
+            Call Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test")
             Throw exc
         Finally
             oTag = Nothing
@@ -342,7 +342,7 @@ Friend Class AU2x6410
             oTable = Nothing
         End Try
 
-        Call FinTrace(Me.GetType.ToString, "Test", "Ok")
+        Call Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
         Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
@@ -351,7 +351,7 @@ Friend Class AU2x6410
 #Region "TestComplete"
 
     Public Overrides Function TestComplete() As AssignedUnit.ReadyState
-        Call DebutTrace(Me.GetType.ToString, "TestComplete")
+        Call Tools.Tracehelp.DebutTrace(Me.GetType.ToString, "TestComplete")
 
         Try
             Dim oReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Resources)
@@ -360,15 +360,15 @@ Friend Class AU2x6410
 
                 ' Only after a step error are the working folders closed before the application
                 ' settings are restored. In this path the presentation settings are not restored.
-                If oReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.ErrorDuringStep Then
+                If oReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim oReadyState2 As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If oReadyState2.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                        Call FinTrace(Me.GetType.ToString, "TestComplete") : Return oReadyState2
+                        Call Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete") : Return oReadyState2
                     End If
                 End If
 
                 My.Component.TestComplete.RestoreParamApplication(userParameters)
-                Call FinTrace(Me.GetType.ToString, "TestComplete")
+                Call Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return oReadyState
             End If
 
@@ -378,7 +378,7 @@ Friend Class AU2x6410
             My.Component.TestComplete.CloseWorkingFile(Resources, 1)
             oReadyState = My.Component.TestComplete.CloseOtherFiles(Resources)
             If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                Call FinTrace(Me.GetType.ToString, "TestComplete") : Return oReadyState
+                Call Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete") : Return oReadyState
             End If
 
             ' The application settings are restored after the other files are closed and before
@@ -386,23 +386,23 @@ Friend Class AU2x6410
             My.Component.TestComplete.RestoreParamApplication(userParameters)
             oReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
             If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                Call FinTrace(Me.GetType.ToString, "TestComplete") : Return oReadyState
+                Call Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete") : Return oReadyState
             End If
 
             My.Component.TestComplete.QuitAppForHiddenPresentation()
 
             oReadyState = My.Component.TestComplete.FinalTasks(Resources, Paths)
             If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                Call FinTrace(Me.GetType.ToString, "TestComplete") : Return oReadyState
+                Call Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete") : Return oReadyState
             End If
 
         Catch ex As WindowsApplicationException
-            Call FinTrace(Me.GetType.ToString, "TestComplete")
+            Call Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw
         Catch ex As Exception
             Dim exc As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex) With {.ErrorNumber = enuExceptionNumber.AU2x6410_TestComplete_Error}
             Trace.TraceError("Error : " & exc.ToString())
-            Call FinTrace(Me.GetType.ToString, "TestComplete")
+            Call Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw exc
         Finally
             ' The field is cleared even when an exception is thrown, so no later call reuses this
@@ -410,7 +410,7 @@ Friend Class AU2x6410
             presentation = Nothing
         End Try
 
-        Call FinTrace(Me.GetType.ToString, "TestComplete")
+        Call Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
 
         Return MyBase.TestComplete()
     End Function
@@ -438,7 +438,7 @@ Friend Class AU2x6410
         Dim numEff3D As Integer = 0
         Dim numBevel As Integer = 0
         Dim cellsCount As Integer
-        Call DebutTrace(Me.GetType.ToString, "AnalyseTableEffects")
+        Call Tools.Tracehelp.DebutTrace(Me.GetType.ToString, "AnalyseTableEffects")
 
         Try
 
@@ -471,7 +471,7 @@ Friend Class AU2x6410
                 oNode = oNodes.Current.SelectSingleNode("p:cSld", oXmlNs).SelectSingleNode("p:spTree", oXmlNs).SelectSingleNode("p:graphicFrame", oXmlNs).SelectSingleNode("a:graphic", oXmlNs).SelectSingleNode("a:graphicData", oXmlNs).SelectSingleNode("a:tbl", oXmlNs)
 
                 If oNode Is Nothing Then
-                    Call FinTrace(Me.GetType.ToString, "AnalyseTableEffects", "NotCorrect -> oTable=Nothing")
+                    Call Tools.Tracehelp.FinTrace(Me.GetType.ToString, "AnalyseTableEffects", "NotCorrect -> oTable=Nothing")
                     Return AnalyseGraphState.NotCorrect
                 End If
 
@@ -501,25 +501,25 @@ Friend Class AU2x6410
                 ' The material is checked before the bevel, so a table lacking both is reported as
                 ' NoBiseauEffect, never as NotCorrectBiseauEffect.
                 If numEff3D <> cellsCount Then
-                    Call FinTrace(Me.GetType.ToString, "AnalyseTableEffects", "NoBiseauEffect")
+                    Call Tools.Tracehelp.FinTrace(Me.GetType.ToString, "AnalyseTableEffects", "NoBiseauEffect")
                     Return AnalyseGraphState.NoBiseauEffect
                 End If
                 If numBevel <> cellsCount Then
-                    Call FinTrace(Me.GetType.ToString, "AnalyseTableEffects", "NotCorrectBiseauEffect")
+                    Call Tools.Tracehelp.FinTrace(Me.GetType.ToString, "AnalyseTableEffects", "NotCorrectBiseauEffect")
                     Return AnalyseGraphState.NotCorrectBiseauEffect
                 End If
             End If
 
-            Call FinTrace(Me.GetType.ToString, "AnalyseTableEffects", "Valid")
+            Call Tools.Tracehelp.FinTrace(Me.GetType.ToString, "AnalyseTableEffects", "Valid")
             Return AnalyseGraphState.Valid
 
         Catch ex As WindowsApplicationException
-            Call FinTrace(Me.GetType.ToString, "AnalyseTableEffects")
+            Call Tools.Tracehelp.FinTrace(Me.GetType.ToString, "AnalyseTableEffects")
             Throw
         Catch ex As Exception
             Dim exc As New WindowsApplicationException("Une erreur est survenue durant la phase d'analyse du fichier XML", ex) With {.ErrorNumber = enuExceptionNumber.AU2x6410_AnalyseTableEffects_Error}
             Trace.TraceError("Error : " & exc.ToString())
-            Call FinTrace(Me.GetType.ToString, "AnalyseTableEffects")
+            Call Tools.Tracehelp.FinTrace(Me.GetType.ToString, "AnalyseTableEffects")
             Throw exc
         Finally
             oXMLDoc = Nothing

@@ -60,14 +60,14 @@ Friend Class AU2x6411
         Try
             Dim Result As ReadyState = My.Component.PreInit.isApplicationInstalled(Resources)
 
-            If Result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If Result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return Result
             End If
 
             Result = My.Component.PreInit.IsDialogBoxClosed(Resources)
 
-            If Result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If Result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return Result
             End If
@@ -80,7 +80,7 @@ Friend Class AU2x6411
 
             Result = My.Component.PreInit.FinalTasks(Resources)
 
-            If Result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If Result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return Result
             End If
@@ -105,7 +105,7 @@ Friend Class AU2x6411
         Dim folders As Plugin.Base.Component.FolderInfos
         Try
             Dim Result As ReadyState = My.Component.Init.CommonTasks(Resources, Paths)
-            If Result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If Result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "Init")
                 Return Result
             End If
@@ -166,7 +166,7 @@ Friend Class AU2x6411
             My.Component.ApplicationManager.Application.CommandBars.ExecuteMso("FileSave")  'Sauvegarde du document
 
             Dim Result As ReadyState = My.Component.InitComplete.FinalTasks(Resources, Paths)
-            If Result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If Result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return Result
             End If
@@ -190,7 +190,7 @@ Friend Class AU2x6411
         Try
 
             Dim Result As ReadyState = My.Component.PreTest.CommonTasks(Resources)
-            If Result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If Result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return Result
             End If
@@ -198,36 +198,36 @@ Friend Class AU2x6411
             My.Component.ApplicationManager.Activate(False)
 
             Result = My.Component.PreTest.GetPresentation(Resources, Paths, presentation, Resources.GetStringValue("File_DestinationName_1"))
-            If Result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If Result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return Result
             End If
 
             Result = My.Component.PreTest.IsPresentationActive(Resources, presentation)
-            If Result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If Result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return Result
             End If
 
             Result = My.Component.PreTest.TagOk(Resources, presentation)
-            If Result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If Result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return Result
             End If
 
             Result = My.Component.PreTest.SlidesOk(Resources, presentation, 5)
-            If Result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If Result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return Result
             End If
 
             Result = My.Component.PreTest.ObjectDeletedOrAdded(Resources, presentation, 2, "JALRALOR2", True, 1, Resources.GetBaseStringValue("Var_ObjectName2"))
-            If Result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If Result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return Result
             End If
 
             Result = My.Component.PreTest.FinalTasks(Resources)
-            If Result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If Result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return Result
             End If
@@ -270,7 +270,7 @@ Friend Class AU2x6411
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_A")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' Interop row indexes start at 1. Row 1 is checked on its own below, so this loop
@@ -285,7 +285,7 @@ Friend Class AU2x6411
                     result.Score = 0
                     result.Message = Resources.GetStringValue("Html_Response_B")
                     Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                    Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                    Return New ReadyState(ReadyState.EnuReadyState.Ok)
                 End If
             Next
 
@@ -295,7 +295,7 @@ Friend Class AU2x6411
                 result.Score = 0
                 result.Message = (Resources.GetStringValue("Html_Response_C"))
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             For i As Integer = 2 To 3
@@ -306,7 +306,7 @@ Friend Class AU2x6411
                     result.Score = 0
                     result.Message = (Resources.GetStringValue("Html_Response_D"))
                     Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
-                    Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                    Return New ReadyState(ReadyState.EnuReadyState.Ok)
                 End If
             Next
 
@@ -316,7 +316,7 @@ Friend Class AU2x6411
                 result.Score = 0
                 result.Message = (Resources.GetStringValue("Html_Response_E"))
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_E")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             result.Score = 100
@@ -341,7 +341,7 @@ Friend Class AU2x6411
 
         ' Early returns above skip this "Ok" trace, but the Finally block still runs for them.
         Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New ReadyState(ReadyState.EnuReadyState.Ready)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As Plugin.Base.AssignedUnit.ReadyState
@@ -350,13 +350,13 @@ Friend Class AU2x6411
         Tracehelp.DebutTrace(Me.GetType.ToString, "TestComplete")
         Try
             Result = My.Component.TestComplete.CommonTasks(Resources)
-            If Result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If Result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' After an Accident, files in the working and template folders are closed before
                 ' the application settings are restored. Any other non-ready state only restores
                 ' the settings.
-                If Result.ReadyState = ReadyState.EnuReadyState.Accident Then
+                If Result.ReadyState = ReadyState.EnuReadyState.Ko Then
                     Dim Result2 As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If Result2.ReadyState <> ReadyState.EnuReadyState.Ready Then
+                    If Result2.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return Result2
                     End If
@@ -373,7 +373,7 @@ Friend Class AU2x6411
             My.Component.TestComplete.CloseWorkingFile(Resources, 1)
 
             Result = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If Result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If Result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return Result
             End If
@@ -381,7 +381,7 @@ Friend Class AU2x6411
             My.Component.TestComplete.RestoreParamApplication(userParameters)
 
             Result = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-            If Result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If Result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return Result
             End If
@@ -389,7 +389,7 @@ Friend Class AU2x6411
             My.Component.TestComplete.QuitAppForHiddenPresentation()
 
             Result = My.Component.TestComplete.FinalTasks(Resources, Paths)
-            If Result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If Result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return Result
             End If

@@ -79,14 +79,14 @@ Class AU2x6412
             ' Each readiness check hands its non-Ready state straight back to the host, which
             ' calls PreInit again later. FinTrace before every return keeps the start and end
             ' trace entries paired.
-            If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return objReadyState
             End If
 
             objReadyState = My.Component.PreInit.IsDialogBoxClosed(Resources)
 
-            If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return objReadyState
             End If
@@ -99,7 +99,7 @@ Class AU2x6412
 
             objReadyState = My.Component.PreInit.FinalTasks(Me.Resources)
 
-            If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return objReadyState
             End If
@@ -146,7 +146,7 @@ Class AU2x6412
 
             objReadyState = My.Component.Init.CommonTasks(Resources, Paths)
 
-            If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "Init")
                 Return objReadyState
             End If
@@ -155,7 +155,7 @@ Class AU2x6412
 
             'copy source file in working folder:
             objFolder.SourceFolder = Paths.SourceFilePath
-            objFolder.DestinationFolder = Paths.GetFolder(Resources)
+            objFolder.DestinationFolder = Paths.WorkingFolder(Resources)
 
             ' File_DestinationName_1 names the working copy. Init opens it and PreTest looks it up
             ' by this key, so renaming the resource changes all three places.
@@ -245,7 +245,7 @@ Class AU2x6412
 
             ' A non-Ready state from FinalTasks is returned after the tags have already been
             ' saved. A repeated call applies the tagging and saving again.
-            If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "InitComplete")
                 Return objReadyState
             End If
@@ -286,7 +286,7 @@ Class AU2x6412
 
             objReadyState = My.Component.PreTest.CommonTasks(Resources)
 
-            If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return objReadyState
             End If
@@ -300,7 +300,7 @@ Class AU2x6412
 
             objReadyState = My.Component.PreTest.GetPresentation(Resources, Paths, presentation, strTemp)
 
-            If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return objReadyState
             End If
@@ -311,7 +311,7 @@ Class AU2x6412
 
             objReadyState = My.Component.PreTest.IsPresentationActive(Resources, presentation)
 
-            If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return objReadyState
             End If
@@ -322,7 +322,7 @@ Class AU2x6412
 
             objReadyState = My.Component.PreTest.TagOk(Resources, presentation)
 
-            If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return objReadyState
             End If
@@ -335,7 +335,7 @@ Class AU2x6412
 
             ' SlidesOk is given 5 as the expected slide count. Test reads slide 2 directly and
             ' depends on this check and the tag checks having passed first.
-            If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return objReadyState
             End If
@@ -346,14 +346,14 @@ Class AU2x6412
 
             ' Slide 2 and the tag name JALRALOR2 used in this check must match the values Test
             ' passes to CheckPresentationShape.
-            If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return objReadyState
             End If
 
 
             objReadyState = My.Component.PreTest.FinalTasks(Resources)
 
-            If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return objReadyState
             End If
@@ -434,7 +434,7 @@ Class AU2x6412
 
                 ' A wrong answer still returns Ready, because ReadyState reports that the test
                 ' step finished. Correctness is carried only by result.Score and result.Message.
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
             End If
 
@@ -467,7 +467,7 @@ Class AU2x6412
         Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Ok")
 
         ' Reached only when both coordinates matched, after the score was set to 100.
-        Return New ReadyState(ReadyState.EnuReadyState.Ready)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
 
     End Function
@@ -493,14 +493,14 @@ Class AU2x6412
             ' When CommonTasks is not Ready, only the NotReady state also closes every file in the
             ' working and template folders. Application settings are restored in both cases, and
             ' the non-Ready state is returned without running the remaining steps.
-            If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
 
                 'Modify Application State Properties which are not common 
-                If objReadyState.ReadyState = ReadyState.EnuReadyState.NotReady Then
+                If objReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
 
-                    objReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.GetFolder(Resources), Paths.TemplateFolder(Resources), Resources)
+                    objReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
 
-                    If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+                    If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                         Return objReadyState
                     End If
@@ -530,7 +530,7 @@ Class AU2x6412
 
             ' If closing the other files fails, TestComplete stops before the application settings
             ' are restored. The host calls again later.
-            If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return objReadyState
             End If
@@ -539,11 +539,11 @@ Class AU2x6412
             My.Component.TestComplete.RestoreParamApplication(objUserParameters)
 
             'Close all files in JALRALOR folder and Template folder
-            objReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.GetFolder(Resources), Paths.TemplateFolder(Resources), Resources)
+            objReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
 
             ' Every file in the working and template folders must be closed before the folder
             ' contents are deleted in FinalTasks.
-            If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return objReadyState
             End If
@@ -556,7 +556,7 @@ Class AU2x6412
             objReadyState = My.Component.TestComplete.FinalTasks(Resources, Paths)
             ' FinalTasks deletes the working folder and files, so it must stay the last cleanup
             ' step.
-            If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return objReadyState
             End If

@@ -59,13 +59,13 @@ Friend Class AU2x6413
             Dim state As ReadyState
 
             state = My.Component.PreInit.isApplicationInstalled(Me.Resources)
-            If state.ReadyState <> ReadyState.EnuReadyState.Prerequiskok Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return state
             End If
 
             state = My.Component.PreInit.IsDialogBoxClosed(Me.Resources)
-            If state.ReadyState <> ReadyState.EnuReadyState.Prerequiskok Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return state
             End If
@@ -77,7 +77,7 @@ Friend Class AU2x6413
             userParameters = My.Component.PreInit.SaveParamApplication(Resources)
 
             state = My.Component.PreInit.FinalTasks(Resources)
-            If state.ReadyState <> ReadyState.EnuReadyState.Prerequiskok Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return state
             End If
@@ -117,7 +117,7 @@ Friend Class AU2x6413
             Dim state As ReadyState
 
             state = My.Component.Init.CommonTasks(Me.Resources, Me.Paths)
-            If state.ReadyState <> ReadyState.EnuReadyState.Prerequiskok Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Init")
                 Return state
             End If
@@ -196,7 +196,7 @@ Friend Class AU2x6413
             My.Component.ApplicationManager.Application.CommandBars.ExecuteMso("FileSave")
 
             state = My.Component.InitComplete.FinalTasks(Me.Resources, Me.Paths)
-            If state.ReadyState <> ReadyState.EnuReadyState.Prerequiskok Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return state
             End If
@@ -230,7 +230,7 @@ Friend Class AU2x6413
             ' Each check runs in turn, and the first state other than Prerequiskok is returned
             ' unchanged, skipping the remaining checks.
             state = My.Component.PreTest.CommonTasks(Me.Resources)
-            If state.ReadyState <> ReadyState.EnuReadyState.Prerequiskok Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
@@ -238,37 +238,37 @@ Friend Class AU2x6413
             My.Component.ApplicationManager.Activate()
 
             state = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, Me.presentation, Resources.GetStringValue("File_DestinationName_1"))
-            If state.ReadyState <> ReadyState.EnuReadyState.Prerequiskok Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
             state = My.Component.PreTest.IsPresentationActive(Resources, Me.presentation)
-            If state.ReadyState <> ReadyState.EnuReadyState.Prerequiskok Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
             state = My.Component.PreTest.TagOk(Me.Resources, Me.presentation)
-            If state.ReadyState <> ReadyState.EnuReadyState.Prerequiskok Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
             state = My.Component.PreTest.SlidesOk(Me.Resources, Me.presentation, 5)
-            If state.ReadyState <> ReadyState.EnuReadyState.Prerequiskok Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
             state = My.Component.PreTest.NewShapeInMask(Resources, 1, presentation, 3, 0, 0)
-            If state.ReadyState <> ReadyState.EnuReadyState.Prerequiskok Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
             state = My.Component.PreTest.FinalTasks(Me.Resources)
-            If state.ReadyState <> ReadyState.EnuReadyState.Prerequiskok Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
@@ -322,7 +322,7 @@ Friend Class AU2x6413
                 ' The state stays Prerequiskok even with a score of 0. A graded failure is
                 ' still a completed test, and the grade travels in result.
                 Return New  _
-                    TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Prerequiskok)
+                    TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             ElseIf smartArts.Count > 1 Then
 
@@ -330,7 +330,7 @@ Friend Class AU2x6413
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
                 Return New  _
-                    TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Prerequiskok)
+                    TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             Else
 
@@ -353,7 +353,7 @@ Friend Class AU2x6413
                     result.Message = Resources.GetStringValue("Html_Response_A")
                     Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
                     Return New  _
-                        TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Prerequiskok)
+                        TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
                 Else
 
@@ -366,7 +366,7 @@ Friend Class AU2x6413
                         result.Message = Resources.GetStringValue("Html_Response_C")
                         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
                         Return New  _
-                            TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Prerequiskok)
+                            TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                     End If
 
                     If Not organigramme Then
@@ -374,7 +374,7 @@ Friend Class AU2x6413
                         result.Message = Resources.GetStringValue("Html_Response_D")
                         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
                         Return New  _
-                            TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Prerequiskok)
+                            TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                     End If
 
 
@@ -402,7 +402,7 @@ Friend Class AU2x6413
 
         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
         Return New  _
-            TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Prerequiskok)
+            TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -418,10 +418,10 @@ Friend Class AU2x6413
             ' template folders are closed first, and the method returns early if that close
             ' fails. On any other failure the application settings are restored and the failed
             ' state is returned. Presentation settings are not restored on this path.
-            If state.ReadyState <> ReadyState.EnuReadyState.Prerequiskok Then
-                If state.ReadyState = ReadyState.EnuReadyState.PrerequisWarning Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                If state.ReadyState = ReadyState.EnuReadyState.Ko Then
                     state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)
-                    If state.ReadyState <> ReadyState.EnuReadyState.Prerequiskok Then
+                    If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return state
                     End If
@@ -440,7 +440,7 @@ Friend Class AU2x6413
 
             'Fermer les fichiers ouvert par l'utilisateur
             state = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If state.ReadyState <> ReadyState.EnuReadyState.Prerequiskok Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return state
             End If
@@ -450,7 +450,7 @@ Friend Class AU2x6413
 
             'Menage commun
             state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)
-            If state.ReadyState <> ReadyState.EnuReadyState.Prerequiskok Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return state
             End If
@@ -458,7 +458,7 @@ Friend Class AU2x6413
             My.Component.TestComplete.QuitAppForHiddenPresentation()
 
             state = My.Component.TestComplete.FinalTasks(Me.Resources, Me.Paths)
-            If state.ReadyState <> ReadyState.EnuReadyState.Prerequiskok Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return state
             End If

@@ -5,7 +5,7 @@ Imports TelbeFen.Mediaplus.Client.Plugin.Base
 Imports TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit
 Imports TelbeFen.Mediaplus.Client.Plugin.Interfaces
 Imports TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.Tools
-Imports TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My
+Imports TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My
 Imports System
 
 Partial Friend Class AU2x6414
@@ -14,7 +14,7 @@ Partial Friend Class AU2x6414
 #Region "Properties"
 
     'Présentation active à Cliquer
-    Private myPresentation As PowerPoint.Presentation = Nothing
+    Private myPresentation As Microsoft.Office.Interop.PowerPoint.Presentation = Nothing
 
 #End Region
 
@@ -66,7 +66,7 @@ Partial Friend Class AU2x6414
             ' ActiveWindow is touched only when Open returned a presentation.
             If Not (myPresentation Is Nothing) Then
                 'Mettre PowerPoint en plein écran
-                My.Component.ApplicationManager.Application.ActiveWindow.WindowState = PowerPoint.PpWindowState.ppWindowMaximized
+                My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Microsoft.Office.Interop.PowerPoint.PpWindowState.ppWindowMaximized
             End If
 
             'Sauvegarder les propriétés principales de la présentation
@@ -121,7 +121,7 @@ Partial Friend Class AU2x6414
 
             ' InitComplete.CommonTasks contient les taches d'initialisation de base de l'InitComplete
             My.Component.InitComplete.CommonTasks(myPresentation)
-            My.Component.InitComplete.ActiveSlide(PowerPoint.PpViewType.ppViewNormal, 3, True)
+            My.Component.InitComplete.ActiveSlide(Microsoft.Office.Interop.PowerPoint.PpViewType.ppViewNormal, 3, True)
             ' This reads ActivePresentation rather than myPresentation, so it relies on the
             ' working file being the active one here. The FileSave that follows writes the tags
             ' into the working file before the learner starts.

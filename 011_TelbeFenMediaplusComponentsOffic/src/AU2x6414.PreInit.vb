@@ -6,7 +6,7 @@ Imports TelbeFen.Mediaplus.Client.Plugin.Base
 Imports TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit
 Imports TelbeFen.Mediaplus.Client.Plugin.Interfaces
 Imports TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.Tools
-Imports TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My
+Imports TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My
 Imports System
 
 Partial Friend Class AU2x6414

@@ -46,13 +46,13 @@ Partial Friend Class AU2x6414
             Else
                 ' GroupItems.Count is read from the tagged shape on slide 3. It is read again in
                 ' the ElseIf branch.
-                If myPresentation.Slides(3).Shapes(myShapeState.ShapeIndex()).GroupItems.Count > 9 Then
+                If myPresentation.Slides(3).Shapes(myShapeState.ShapeIndex).GroupItems.Count > 9 Then
                     result.Score = 0
                     result.Message = Resources.GetStringValue("Html_Response_B")
                     'Ajouter traceur fin de Test
                     Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
                     Return New ReadyState(ReadyState.EnuReadyState.Ok)
-                ElseIf myPresentation.Slides(3).Shapes(myShapeState.ShapeIndex()).GroupItems.Count = 9 Then
+                ElseIf myPresentation.Slides(3).Shapes(myShapeState.ShapeIndex).GroupItems.Count = 9 Then
                     result.Score = 0
                     result.Message = Resources.GetStringValue("Html_Response_C")
                     'Ajouter traceur fin de Test

@@ -5,7 +5,7 @@ Imports TelbeFen.Mediaplus.Client.Plugin
 Imports TelbeFen.Mediaplus.Client.Plugin.Base
 Imports TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit
 Imports TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.Tools
-Imports TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My
+Imports TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My
 Imports System
 Imports System.Xml
 
@@ -29,7 +29,7 @@ Partial Friend Class AU2x6414
             ' fails after a FatalError, that state is returned and the application settings are
             ' not restored.
             If myReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
-                If myReadyState.ReadyState = ReadyState.EnuReadyState.FatalError Then
+                If myReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
                     'Fermer le fichier créé dans le répertoire du media
                     Dim myCloseReadyState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If myCloseReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
@@ -153,7 +153,7 @@ Partial Friend Class AU2x6414
 
             ' SaveCopyAs leaves myPresentation attached to its own file. Only the copy is written
             ' to myChemin.
-            myPresentation.SaveCopyAs(myChemin, PowerPoint.PpSaveAsFileType.ppSaveAsXMLPresentation, MsoTriState.msoTriStateMixed)
+            myPresentation.SaveCopyAs(myChemin, Microsoft.Office.Interop.PowerPoint.PpSaveAsFileType.ppSaveAsXMLPresentation, MsoTriState.msoTriStateMixed)
             myDocument.Load((myChemin))
             myNamespaceManager = New XmlNamespaceManager(myDocument.NameTable)
             ' The "pkg" prefix is bound to the package root namespace so the part queries below

@@ -53,13 +53,13 @@ Friend Class AU2x6415
             Dim state As Base.AssignedUnit.ReadyState = My.Component.PreInit.isApplicationInstalled(Resources)
             ' Each check returns as soon as its state is not OK. Later steps, including saving
             ' the settings, are skipped.
-            If state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return state
             End If
 
             state = My.Component.PreInit.IsDialogBoxClosed(Resources)
-            If state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return state
             End If
@@ -71,7 +71,7 @@ Friend Class AU2x6415
             userParams = My.Component.PreInit.SaveParamApplication(Resources)
 
             state = My.Component.PreInit.FinalTasks(Resources)
-            If state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return state
             End If
@@ -106,14 +106,14 @@ Friend Class AU2x6415
 
         Try
             Dim state As Base.AssignedUnit.ReadyState = My.Component.Init.CommonTasks(Resources, Paths)
-            If state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Init")
                 Return state
             End If
 
             fis = New FolderInfos
             fis.SourceFolder = Paths.SourceFilePath
-            fis.DestinationFolder = Paths.DestinationFilePath(Resources)
+            fis.DestinationFolder = Paths.WorkingFolder(Resources)
             ' Source and destination names come from resources. The destination name is used
             ' again when opening the file and in PreTest, so the three must match.
             fi = New FileInfos(CType(Resources, Base.V1.ResourceManager).GetStringValue("File_SourceName_1"), CType(Resources, Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
@@ -172,7 +172,7 @@ Friend Class AU2x6415
             My.Component.ApplicationManager.Application.CommandBars.ExecuteMso("FileSave")
 
             Dim state As Base.AssignedUnit.ReadyState = My.Component.InitComplete.FinalTasks(Resources, Paths)
-            If state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return state
             End If
@@ -198,7 +198,7 @@ Friend Class AU2x6415
         Tracehelp.DebutTrace(Me.GetType().ToString(), "PreTest")
         Try
             Dim state As Base.AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks(Resources)
-            If state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return state
             End If
@@ -206,25 +206,25 @@ Friend Class AU2x6415
             My.Component.ApplicationManager.Activate(False)
 
             state = My.Component.PreTest.GetPresentation(Resources, Paths, presentation, CType(Resources, Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
-            If state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return state
             End If
 
             state = My.Component.PreTest.IsPresentationActive(Resources, presentation)
-            If state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return state
             End If
 
             state = My.Component.PreTest.TagOk(Resources, presentation)
-            If state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return state
             End If
 
             state = My.Component.PreTest.SlidesOk(Resources, presentation, 5)
-            If state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return state
             End If
@@ -233,7 +233,7 @@ Friend Class AU2x6415
             ' relationship part read in StyleSmartArtOk. Changing the exercise slide means
             ' changing all of them together.
             state = My.Component.PreTest.ObjectDeletedOrAdded(Resources, presentation, 3, "JALRALOR2", True, Tools.enuTypeObject.Forme, CType(Resources, Base.V1.ResourceManager).GetBaseStringValue("Var_ObjectName3"))
-            If state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return state
             End If
 
@@ -253,7 +253,7 @@ Friend Class AU2x6415
 
 
             state = My.Component.PreTest.FinalTasks(Resources)
-            If state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return state
             End If
@@ -293,21 +293,21 @@ Friend Class AU2x6415
                 result.Score = 0
                 result.Message = CType(Resources, Base.V1.ResourceManager).GetStringValue("Html_Response_A")
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_A")
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             If Not objReturn.ColorOk Then
                 result.Score = 0
                 result.Message = CType(Resources, Base.V1.ResourceManager).GetStringValue("Html_Response_B")
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             If Not objReturn.StyleOk Then
                 result.Score = 0
                 result.Message = CType(Resources, Base.V1.ResourceManager).GetStringValue("Html_Response_C")
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_C")
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             result.Score = 100
@@ -329,20 +329,20 @@ Friend Class AU2x6415
         End Try
 
         Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
-        Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.OK)
+        Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As Base.AssignedUnit.ReadyState
         Tracehelp.DebutTrace(Me.GetType().ToString(), "TestComplete")
         Try
             Dim state As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Resources)
-            If state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' A pending state first closes files left open in the exercise and template
                 ' folders. It still returns the original state after that cleanup, so the
                 ' caller sees Pending.
-                If state.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Pending Then
-                    Dim state2 As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.ExerciceFilePath(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If state2.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+                If state.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                    Dim state2 As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
+                    If state2.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return state2
                     End If
@@ -360,7 +360,7 @@ Friend Class AU2x6415
                 My.Component.TestComplete.CloseWorkingFile(Resources, 1)
 
                 state = My.Component.TestComplete.CloseOtherFiles(Resources)
-                If state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+                If state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                     Return state
                 End If
@@ -369,8 +369,8 @@ Friend Class AU2x6415
                 ' restoring them.
                 My.Component.TestComplete.RestoreParamApplication(userParams)
 
-                state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.ExerciceFilePath(Resources), Paths.TemplateFolder(Resources), Resources)
-                If state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+                state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
+                If state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                     Return state
                 End If
@@ -380,7 +380,7 @@ Friend Class AU2x6415
                 My.Component.TestComplete.QuitAppForHiddenPresentation()
 
                 state = My.Component.TestComplete.FinalTasks(Resources, Paths)
-                If state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+                If state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                     Return state
                 End If
@@ -419,7 +419,7 @@ Friend Class AU2x6415
         Dim reader As XmlReader = Nothing
         ' The XML copy is written beside the working file in the destination folder, under a
         ' fixed name.
-        Dim strDoc As String = (CType(Paths, TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.Component.Paths)).DestinationFilePath(Resources) & "\" & "PowerPoint.xml"
+        Dim strDoc As String = (CType(Paths, TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.Component.Paths)).WorkingFolder(Resources) & "\" & "PowerPoint.xml"
         Dim strLayoutPartName As String = ""
         Dim strColorsPartName As String = ""
         Dim strQuickStylePartName As String = ""

@@ -78,13 +78,13 @@ Friend Class AU2x6501
 			Dim res As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
 
 			res = My.Component.PreInit.isApplicationInstalled(Me.Resources)
-			If res.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+			If res.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
 				Return res
 			End If
 
 			res = My.Component.PreInit.IsDialogBoxClosed(Me.Resources)
-			If res.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+			If res.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
 				Return res
 			End If
@@ -98,7 +98,7 @@ Friend Class AU2x6501
 
 			'Final Tasks 
 			res = My.Component.PreInit.FinalTasks(Me.Resources)
-			If res.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+			If res.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
 				Return res
 			End If
@@ -136,7 +136,7 @@ Friend Class AU2x6501
 		Dim objFolderInfo As FolderInfos = Nothing
 		Try
 			Dim res As AssignedUnit.ReadyState = My.Component.Init.CommonTasks(Me.Resources, Me.Paths)
-			If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+			If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(me.GetType().ToString(), "Init")
 				Return res
 			End If
@@ -217,7 +217,7 @@ Friend Class AU2x6501
 			My.Component.ApplicationManager.Application.CommandBars.ExecuteMso("FileSave")
 
 			Dim res As AssignedUnit.ReadyState = My.Component.InitComplete.FinalTasks(Me.Resources, Me.Paths)
-			If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+			If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(me.GetType().ToString(), "InitComplete")
 				Return res
 			End If
@@ -254,7 +254,7 @@ Friend Class AU2x6501
 		Tracehelp.DebutTrace(me.GetType().ToString(), "PreTest")
 		Try
 			Dim ret As AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks(Resources)
-			If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+			If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(me.GetType().ToString(), "PreTest")
 				Return ret
 			End If
@@ -262,26 +262,26 @@ Friend Class AU2x6501
 			My.Component.ApplicationManager.Activate(False)
 
 			ret = My.Component.PreTest.GetPresentation(Resources, Paths, presentation, (CType(Resources, V1.ResourceManager)).GetStringValue("File_DestinationName_1"))
-			If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+			If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(me.GetType().ToString(), "PreTest")
 				Return ret
 			End If
 
 			ret = My.Component.PreTest.IsPresentationActive(Resources, presentation)
-			If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+			If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(me.GetType().ToString(), "PreTest")
 				Return ret
 			End If
 
 			' Vérif du Tag du fichier
 			ret = My.Component.PreTest.TagOk(Resources, presentation)
-			If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+			If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(me.GetType().ToString(), "PreTest")
 				Return ret
 			End If
 
 			ret = My.Component.PreTest.SlidesOk(Resources, presentation, 5)
-			If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+			If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(me.GetType().ToString(), "PreTest")
 				Return ret
 			End If
@@ -291,14 +291,14 @@ Friend Class AU2x6501
 			cMasterCustomLayout = commontools.GetMasterCustomLayout(presentation.Slides(1).CustomLayout.Name, presentation, 1)
 
 			ret = CheckMask(Resources, presentation, cMasterCustomLayout)
-			If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+			If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(me.GetType().ToString(), "PreTest")
 				Return ret
 			End If
 
 			'Final Tasks 
 			ret = My.Component.PreTest.FinalTasks(Resources)
-			If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+			If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(me.GetType().ToString(), "PreTest")
 				Return ret
 			End If
@@ -349,12 +349,12 @@ Friend Class AU2x6501
 					result.Score = 0
 					result.Message = CType(Resources, V1.ResourceManager).GetStringValue("Html_Response_D")
 					Tracehelp.FinTrace(me.GetType().ToString(), "Test", "Html_Response_D")
-					Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+					Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 				ElseIf presentation.Slides(1).Background.Fill.ForeColor.RGB <> NEW_COLOR Then
 					result.Score = 0
 					result.Message = CType(Resources, V1.ResourceManager).GetStringValue("Html_Response_C")
 					Tracehelp.FinTrace(me.GetType().ToString(), "Test", "Html_Response_C")
-					Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+					Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 				End If
 			End If
 			' Only a non-solid fill can still reach this point without passing, since solid
@@ -363,7 +363,7 @@ Friend Class AU2x6501
 				result.Score = 0
 				result.Message = CType(Resources, V1.ResourceManager).GetStringValue("Html_Response_B")
 				Tracehelp.FinTrace(me.GetType().ToString(), "Test", "Html_Response_B")
-				Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+				Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 			End If
 			'Teste si le fond des autres slides est modifié				
 			For i As Integer = 2 To presentation.Slides.Count
@@ -374,12 +374,12 @@ Friend Class AU2x6501
 					result.Score = 0
 					result.Message = CType(Resources, V1.ResourceManager).GetStringValue("Html_Response_A")
 					Tracehelp.FinTrace(me.GetType().ToString(), "Test", "Html_Response_A")
-					Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+					Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 				ElseIf presentation.Slides(i).Background.Fill.ForeColor.RGB <> INITIAL_COLOR Then
 					result.Score = 0
 					result.Message = CType(Resources, V1.ResourceManager).GetStringValue("Html_Response_A")
 					Tracehelp.FinTrace(me.GetType().ToString(), "Test", "Html_Response_A")
-					Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+					Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 				End If
 			Next
 
@@ -402,7 +402,7 @@ Friend Class AU2x6501
 
 		End Try
 		Tracehelp.FinTrace(me.GetType().ToString(), "Test", "Ok")
-		Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+		Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 	End Function
 	#End Region
 
@@ -420,15 +420,15 @@ Friend Class AU2x6501
 			'Ajout d'intelligence
 			Dim state As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Me.Resources)
 
-			If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
-				If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.CheckFails Then
+			If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+				If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
 
 					' Only a CheckFails state closes the working-folder files here; if that
 					' close fails, the method returns at once and the application parameters
 					' are not restored.
 					Dim readyState2 As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
 
-					If readyState2.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+					If readyState2.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 						Tracehelp.FinTrace(me.GetType().ToString(), "TestComplete")
 						Return readyState2
 					End If
@@ -451,7 +451,7 @@ Friend Class AU2x6501
 			state = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
 			' Presentation parameters are restored before the working file is closed, and
 			' application parameters only after the other files are closed.
-			If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+			If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(me.GetType().ToString(), "TestComplete")
 				Return state
 			End If
@@ -461,7 +461,7 @@ Friend Class AU2x6501
 
 			' Close all files in working folders
 			state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-			If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+			If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(me.GetType().ToString(), "TestComplete")
 				Return state
 			End If
@@ -471,7 +471,7 @@ Friend Class AU2x6501
 
 			' Final tasks
 			state = My.Component.TestComplete.FinalTasks(Me.Resources, Me.Paths)
-			If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+			If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(me.GetType().ToString(), "TestComplete")
 				Return state
 			End If
@@ -533,7 +533,7 @@ Friend Class AU2x6501
 				Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, oMsgbx)
 			End If
 			Tracehelp.FinTrace(Me.GetType().ToString(), "CheckMask", "OK")
-			Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK, oMsgbx)
+			Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok, oMsgbx)
 
 		Catch Quetelexeption As WindowsApplicationException
 			Tracehelp.FinTrace(Me.GetType().ToString(), "CheckMask")

@@ -101,7 +101,7 @@ Friend Class AU2x6503
             Dim enuReadyStateEnuResult As AssignedUnit.ReadyState = My.Component.PreInit.isApplicationInstalled(Me.Resources)
 
             ' Tests the result of the function and ends the process if false
-            If (enuReadyStateEnuResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (enuReadyStateEnuResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 
                 ' Trace de Fin
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
@@ -115,7 +115,7 @@ Friend Class AU2x6503
             enuReadyStateEnuResult = My.Component.PreInit.IsDialogBoxClosed(Me.Resources)
 
             ' Tests the result of the function and ends the process if false
-            If (enuReadyStateEnuResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (enuReadyStateEnuResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 
                 ' Trace de Fin
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
@@ -135,7 +135,7 @@ Friend Class AU2x6503
             enuReadyStateEnuResult = My.Component.PreInit.FinalTasks(Me.Resources)
 
             ' Tests the result of the function and ends the process if false
-            If (enuReadyStateEnuResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (enuReadyStateEnuResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 
                 ' Trace de Fin
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
@@ -210,7 +210,7 @@ Friend Class AU2x6503
             Dim enuReadyStateEnuResult As AssignedUnit.ReadyState = My.Component.Init.CommonTasks(Me.Resources, Me.Paths)
 
             ' Tests the result of the function and ends the process if false
-            If (enuReadyStateEnuResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (enuReadyStateEnuResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 
                 ' Trace de Fin
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Init")
@@ -348,7 +348,7 @@ Friend Class AU2x6503
             Dim enuReadyStateEnuResult As AssignedUnit.ReadyState = My.Component.InitComplete.FinalTasks(Me.Resources, Me.Paths)
 
             ' Tests the result of the function and ends the process if false
-            If (enuReadyStateEnuResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (enuReadyStateEnuResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 
                 ' Trace de Fin
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "InitComplete")
@@ -418,7 +418,7 @@ Friend Class AU2x6503
             Dim enuReadyStateEnuResult As AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks(Me.Resources)
 
             ' Tests the result of the function and ends the process if false
-            If (enuReadyStateEnuResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (enuReadyStateEnuResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 
                 ' Trace de Fin
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
@@ -435,7 +435,7 @@ Friend Class AU2x6503
             enuReadyStateEnuResult = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, presentation, Me.Resources.GetStringValue("File_DestinationName_1"))
 
             ' Tests the result of the function and ends the process if false
-            If (enuReadyStateEnuResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (enuReadyStateEnuResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 
                 ' Trace de Fin
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
@@ -449,7 +449,7 @@ Friend Class AU2x6503
             enuReadyStateEnuResult = My.Component.PreTest.IsPresentationActive(Me.Resources, presentation)
 
             ' Tests the result of the function and ends the process if false
-            If (enuReadyStateEnuResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (enuReadyStateEnuResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 
                 ' Trace de Fin
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
@@ -463,7 +463,7 @@ Friend Class AU2x6503
             enuReadyStateEnuResult = My.Component.PreTest.TagOk(Me.Resources, presentation)
 
             ' Tests the result of the function and ends the process if false
-            If (enuReadyStateEnuResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (enuReadyStateEnuResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 
                 ' Trace de Fin
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
@@ -477,7 +477,7 @@ Friend Class AU2x6503
             enuReadyStateEnuResult = My.Component.PreTest.SlidesOk(Me.Resources, presentation, 5)
 
             ' Tests the result of the function and ends the process if false
-            If (enuReadyStateEnuResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (enuReadyStateEnuResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 
                 ' Trace de Fin
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
@@ -491,7 +491,7 @@ Friend Class AU2x6503
             enuReadyStateEnuResult = My.Component.PreTest.FinalTasks(Me.Resources)
 
             ' Tests the result of the function and ends the process if false
-            If (enuReadyStateEnuResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (enuReadyStateEnuResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 
                 ' Trace de Fin
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
@@ -588,7 +588,7 @@ Friend Class AU2x6503
                         "Html_Response_A")
 
                 ' Signals that the answer is false
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             End If
 
@@ -607,7 +607,7 @@ Friend Class AU2x6503
                 "Html_Response_D")
 
                 ' Signals that the answer is false
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             End If
 
@@ -638,7 +638,7 @@ Friend Class AU2x6503
                 presentationTemp.Close()
 
                 ' Signals that the answer is false
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             End If
 
@@ -655,7 +655,7 @@ Friend Class AU2x6503
 
                 presentationTemp.Close()
                 ' Signals that the answer is false
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             End If
 
@@ -713,7 +713,7 @@ Friend Class AU2x6503
         Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
 
         ' Signals that the answer is ok
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
 
@@ -732,18 +732,18 @@ Friend Class AU2x6503
             Dim enuReadyStateEnuResult As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Me.Resources)
 
             ' Tests the result of the function and ends the process if false
-            If (enuReadyStateEnuResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (enuReadyStateEnuResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 
                 ' A Not_Ready result from the common tasks still closes the files in the
                 ' working folders; any other non-Ready state skips that step. If closing
                 ' fails, its own state is returned and the user parameters are not restored.
-                If enuReadyStateEnuResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Not_Ready Then
+                If enuReadyStateEnuResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
 
                     ' Tests the result of the function and ends the process if false
                     Dim enuReadyStateEnuResult1 As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
 
                     ' Test if the process is finished with error
-                    If (enuReadyStateEnuResult1.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+                    If (enuReadyStateEnuResult1.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 
                         ' Return readystare possible not join maximum the process of Test
                         ' Trace the end for the class
@@ -790,7 +790,7 @@ Friend Class AU2x6503
             enuReadyStateEnuResult = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
 
             ' Tests the result of the function and ends the process if false
-            If (enuReadyStateEnuResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (enuReadyStateEnuResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 
                 ' Trace the end for the class
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
@@ -807,7 +807,7 @@ Friend Class AU2x6503
             enuReadyStateEnuResult = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
 
             ' Tests the result of the function and ends the process if false
-            If (enuReadyStateEnuResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (enuReadyStateEnuResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 
                 ' Trace the end for the class
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
@@ -826,7 +826,7 @@ Friend Class AU2x6503
             enuReadyStateEnuResult = My.Component.TestComplete.FinalTasks(Me.Resources, Me.Paths)
 
             ' Tests the result of the function and ends the process if false
-            If (enuReadyStateEnuResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (enuReadyStateEnuResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 
                 ' Trace de Fin
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
@@ -892,7 +892,7 @@ Friend Class AU2x6503
     ''' Test starts both flags at False and checks colours first, so that case reports response
     ''' B.
     ''' </summary>
-    Public Sub Theme(ByVal theme As OfficeTheme, ByRef isColorSchemeOK As Boolean, ByRef isThemeFontSchemeOK As Boolean)
+    Public Sub Theme(ByVal theme As Microsoft.Office.Core.OfficeTheme, ByRef isColorSchemeOK As Boolean, ByRef isThemeFontSchemeOK As Boolean)
 
         ' Twelve expected RGB values in scheme-index order, one per colour slot. The loop
         ' bound 0 To 11 depends on this count, and reordering the entries changes which slot

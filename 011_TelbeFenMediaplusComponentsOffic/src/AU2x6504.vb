@@ -57,7 +57,7 @@ Friend Class AU2x6504
 #Region "IPhasable Implementation"
 
     Public Overrides Function PreInit() As ReadyState
-        DebutTrace(Me.GetType.ToString, "PreInit")
+        Tools.Tracehelp.DebutTrace(Me.GetType.ToString, "PreInit")
         Try
             Dim loReadyState As ReadyState
 
@@ -66,14 +66,14 @@ Friend Class AU2x6504
             ' Each check stops the phase at the first non-Ok state. The dialog check and the
             ' common tasks run only once the application is known to be installed.
             If loReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
-                FinTrace(Me.GetType.ToString, "PreInit")
+                Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return loReadyState
             End If
 
             ' Vérification que toutes les fenêtres de dialogue sont fermées 
             loReadyState = My.Component.PreInit.IsDialogBoxClosed(Resources)
             If loReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
-                FinTrace(Me.GetType.ToString, "PreInit")
+                Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return loReadyState
             End If
 
@@ -86,14 +86,14 @@ Friend Class AU2x6504
             ' Taches communes aux unité 
             loReadyState = My.Component.PreInit.FinalTasks(Resources)
             If loReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
-                FinTrace(Me.GetType.ToString, "PreInit")
+                Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return loReadyState
             End If
 
         Catch ex As WindowsApplicationException
             ' Exceptions already of the application type are rethrown unchanged, which keeps the
             ' error number set where they were raised.
-            FinTrace(Me.GetType.ToString, "PreInit")
+            Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
             Throw
         Catch ex As Exception
             ' Any other exception is wrapped so the caller always receives this phase's error
@@ -101,24 +101,24 @@ Friend Class AU2x6504
             Dim myException As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " + Me.GetType.ToString, ex)
             myException.ErrorNumber = enuExceptionNumber.AU2x6504_PreInit_Error
             Trace.TraceError("Error : " + myException.ToString)
-            FinTrace(Me.GetType.ToString, "PreInit")
+            Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
             Throw myException
         End Try
-        FinTrace(Me.GetType.ToString, "PreInit")
+        Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
         ' The base PreInit runs only after every check returned Ok.
         Return MyBase.PreInit
     End Function
 
 
     Public Overrides Function Init() As ReadyState
-        DebutTrace(Me.GetType.ToString, "Init")
+        Tools.Tracehelp.DebutTrace(Me.GetType.ToString, "Init")
         Dim lofilesInfos As FileInfos
         Dim lofoldersInfos As FolderInfos
         Try
             ' Taches communes aux unité 
             Dim lorReadyState As ReadyState = My.Component.Init.CommonTasks(Resources, Paths)
             If lorReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
-                FinTrace(Me.GetType.ToString, "Init")
+                Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Init")
                 Return lorReadyState
             End If
 
@@ -151,25 +151,25 @@ Friend Class AU2x6504
             ' Taches communes aux unité 
             My.Component.Init.FinalTasks(Resources, Paths, userParameters)
         Catch ex As WindowsApplicationException
-            FinTrace(Me.GetType.ToString, "Init")
+            Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Init")
             Throw
         Catch ex As Exception
             Dim myException As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " + Me.GetType.ToString, ex)
             myException.ErrorNumber = enuExceptionNumber.AU2x6504_Init_Error
             Trace.TraceError("Error : " + myException.ToString)
-            FinTrace(Me.GetType.ToString, "Init")
+            Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Init")
             Throw myException
         Finally
             ' The local copy descriptors are cleared on success, early return and exception alike.
             lofoldersInfos = Nothing
             lofilesInfos = Nothing
         End Try
-        FinTrace(Me.GetType.ToString, "Init")
+        Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Init")
         Return MyBase.Init
     End Function
 
     Public Overrides Function InitComplete() As ReadyState
-        DebutTrace(Me.GetType.ToString, "InitComplete")
+        Tools.Tracehelp.DebutTrace(Me.GetType.ToString, "InitComplete")
 
         Try
             ' Taches communes aux unité 
@@ -183,26 +183,26 @@ Friend Class AU2x6504
 
             Dim lorReadyState As ReadyState = My.Component.InitComplete.FinalTasks(Resources, Paths)
             If lorReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
-                FinTrace(Me.GetType.ToString, "InitComplete")
+                Tools.Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return lorReadyState
             End If
         Catch ex As WindowsApplicationException
-            FinTrace(Me.GetType.ToString, "InitComplete")
+            Tools.Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
             Throw
         Catch ex As Exception
             Dim myException As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " + Me.GetType.ToString, ex)
             myException.ErrorNumber = enuExceptionNumber.AU2x6504_InitComplete_Error
             Trace.TraceError("Error : " + myException.ToString)
-            FinTrace(Me.GetType.ToString, "InitComplete")
+            Tools.Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
             Throw myException
         End Try
-        FinTrace(Me.GetType.ToString, "InitComplete")
+        Tools.Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
         Return MyBase.InitComplete
     End Function
 
 
     Public Overrides Function PreTest() As ReadyState
-        DebutTrace(Me.GetType.ToString, "PreTest")
+        Tools.Tracehelp.DebutTrace(Me.GetType.ToString, "PreTest")
 
         Try
             Dim lorReadyState As ReadyState
@@ -213,7 +213,7 @@ Friend Class AU2x6504
             ' running the rest. The presentation is fetched before activity, tag and slide checks
             ' use it.
             If lorReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
-                FinTrace(Me.GetType.ToString, "PreTest")
+                Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return lorReadyState
             End If
 
@@ -225,50 +225,50 @@ Friend Class AU2x6504
             ' Met le contenu dans prs & renvoi True si prs<>nothing 
             lorReadyState = My.Component.PreTest.GetPresentation(Resources, Paths, presentation, Resources.GetStringValue("File_DestinationName_1"))
             If lorReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
-                FinTrace(Me.GetType.ToString, "PreTest")
+                Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return lorReadyState
             End If
 
             ' appelle IsPresentationActive ds component.test 
             lorReadyState = My.Component.PreTest.IsPresentationActive(Resources, presentation)
             If lorReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
-                FinTrace(Me.GetType.ToString, "PreTest")
+                Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return lorReadyState
             End If
 
             ' test si la présentation a été modifiée par le candidat  
             lorReadyState = My.Component.PreTest.TagOk(Resources, presentation)
             If lorReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
-                FinTrace(Me.GetType.ToString, "PreTest")
+                Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return lorReadyState
             End If
 
             ' Verification de l'etat du document & structure doc 
             lorReadyState = My.Component.PreTest.SlidesOk(Resources, presentation, 5)
             If lorReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
-                FinTrace(Me.GetType.ToString, "PreTest")
+                Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return lorReadyState
             End If
 
             ' Taches communes aux unité 
             lorReadyState = My.Component.PreTest.FinalTasks(Resources)
             If lorReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
-                FinTrace(Me.GetType.ToString, "PreTest")
+                Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return lorReadyState
             End If
 
         Catch ex As WindowsApplicationException
-            FinTrace(Me.GetType.ToString, "PreTest")
+            Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw
         Catch ex As Exception
             Dim myException As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " + Me.GetType.ToString, ex)
             myException.ErrorNumber = enuExceptionNumber.AU2x6504_PreTest_Error
             Trace.TraceError("Error : " + myException.ToString)
-            FinTrace(Me.GetType.ToString, "PreTest")
+            Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw myException
         End Try
 
-        FinTrace(Me.GetType.ToString, "PreTest")
+        Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return MyBase.PreTest
     End Function
 
@@ -281,7 +281,7 @@ Friend Class AU2x6504
         Dim lowSlideShowWindowPresentation As Microsoft.Office.Interop.PowerPoint.DocumentWindow = Nothing
         ' Création de la classe Common  
         Dim conmmon As Tools.Common = New Tools.Common
-        DebutTrace(Me.GetType.ToString, "Test")
+        Tools.Tracehelp.DebutTrace(Me.GetType.ToString, "Test")
         ' The result is replaced before the Try. If an exception escapes, the caller's ByRef
         ' variable already holds a new, unscored object.
         result = New TelbeFen.Mediaplus.Client.Plugin.Interfaces.AssignedUnit.Result    ' Créer l'objet résultat 
@@ -298,7 +298,7 @@ Friend Class AU2x6504
 
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B").Replace("#1", lstrViewName)
-                FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
+                Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
                 Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
@@ -310,7 +310,7 @@ Friend Class AU2x6504
             If (lowSlideShowWindowPresentation.ActivePane.ViewType = Microsoft.Office.Interop.PowerPoint.PpViewType.ppViewSlide) Or (lowSlideShowWindowPresentation.ActivePane.ViewType = Microsoft.Office.Interop.PowerPoint.PpViewType.ppViewThumbnails) Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_A")
-                FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
+                Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
                 Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
@@ -338,7 +338,7 @@ Friend Class AU2x6504
 
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B").Replace("#1", lstrViewName)
-                FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
+                Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
                 Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
@@ -348,25 +348,25 @@ Friend Class AU2x6504
             result.Message = Resources.HtmlWellDone
 
         Catch ex As WindowsApplicationException
-            FinTrace(Me.GetType.ToString, "Test")
+            Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test")
             Throw
         Catch ex As Exception
             Dim myException As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " + Me.GetType.ToString, ex)
             myException.ErrorNumber = enuExceptionNumber.AU2x6504_Test_Error
             Trace.TraceError("Error : " + myException.ToString)
-            FinTrace(Me.GetType.ToString, "Test")
+            Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test")
             Throw myException
         Finally
             ' libération des variables 
             lowSlideShowWindowPresentation = Nothing
         End Try
 
-        FinTrace(Me.GetType.ToString, "Test", "Ok")
+        Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
         Return New ReadyState(ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As ReadyState
-        DebutTrace(Me.GetType.ToString, "TestComplete")
+        Tools.Tracehelp.DebutTrace(Me.GetType.ToString, "TestComplete")
         Try
             Dim lorReadyState As ReadyState
 
@@ -376,10 +376,10 @@ Friend Class AU2x6504
                 ' A cancelled task still closes every file in the working and template folders
                 ' first. If that close fails, its state is returned and application parameters are
                 ' not restored.
-                If lorReadyState.ReadyState = ReadyState.EnuReadyState.Ko_TaskCancelled Then
+                If lorReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
                     Dim loCloseReadyState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If loCloseReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
-                        FinTrace(Me.GetType.ToString, "TestComplete")
+                        Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return loCloseReadyState
                     End If
                 End If
@@ -387,7 +387,7 @@ Friend Class AU2x6504
                 ' Any other non-Ok state from the common tasks skips closing files but still
                 ' restores the application parameters saved in PreInit.
                 My.Component.TestComplete.RestoreParamApplication(userParameters)
-                FinTrace(Me.GetType.ToString, "TestComplete")
+                Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return lorReadyState
             End If
 
@@ -400,7 +400,7 @@ Friend Class AU2x6504
             ' Fermeture des autres presentations   
             lorReadyState = My.Component.TestComplete.CloseOtherFiles(Resources)
             If lorReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
-                FinTrace(Me.GetType.ToString, "TestComplete")
+                Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return lorReadyState
             End If
 
@@ -411,7 +411,7 @@ Friend Class AU2x6504
             ' fermeture des fichiers des autres unités qui auraient été ouvertes par le candidat 
             lorReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
             If lorReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
-                FinTrace(Me.GetType.ToString, "TestComplete")
+                Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return lorReadyState
             End If
 
@@ -421,17 +421,17 @@ Friend Class AU2x6504
             ' Tâches communes aux unité 
             lorReadyState = My.Component.TestComplete.FinalTasks(Resources, Paths)
             If lorReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
-                FinTrace(Me.GetType.ToString, "TestComplete")
+                Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return lorReadyState
             End If
         Catch ex As WindowsApplicationException
-            FinTrace(Me.GetType.ToString, "TestComplete")
+            Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw
         Catch ex As Exception
             Dim myException As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " + Me.GetType.ToString, ex)
             myException.ErrorNumber = enuExceptionNumber.AU2x6504_TestComplete_Error
             Trace.TraceError("Error : " + myException.ToString)
-            FinTrace(Me.GetType.ToString, "TestComplete")
+            Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw myException
         Finally
             ' The presentation reference is dropped on every exit, including early returns and
@@ -439,7 +439,7 @@ Friend Class AU2x6504
             presentation = Nothing
         End Try
 
-        FinTrace(Me.GetType.ToString, "TestComplete")
+        Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete
 
     End Function

@@ -60,13 +60,13 @@ Friend Class AU2x6506
 
             Dim RtState As AssignedUnit.ReadyState
             RtState = My.Component.PreInit.isApplicationInstalled(Me.Resources)
-            If RtState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If RtState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return RtState
             End If
 
             RtState = My.Component.PreInit.IsDialogBoxClosed(Me.Resources)
-            If RtState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If RtState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return RtState
             End If
@@ -77,7 +77,7 @@ Friend Class AU2x6506
             ' RestoreParamApplication.
             userParameters = My.Component.PreInit.SaveParamApplication(Me.Resources)
             RtState = My.Component.PreInit.FinalTasks(Me.Resources)
-            If RtState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If RtState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return RtState
             End If
@@ -108,14 +108,14 @@ Friend Class AU2x6506
             Dim RtState As AssignedUnit.ReadyState
             RtState = My.Component.Init.CommonTasks(Me.Resources, Me.Paths)
 
-            If RtState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If RtState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Init")
                 Return RtState
             End If
 
             folderInfos = New Client.Plugin.Base.Component.FolderInfos
             folderInfos.SourceFolder = Paths.SourceFilePath
-            folderInfos.DestinationFolder = Paths.WorkingFilePath(Me.Resources)
+            folderInfos.DestinationFolder = Paths.WorkingFolder(Me.Resources)
 
             FilesInfos = New Client.Plugin.Base.Component.FileInfos(CType(Me.Resources, V1.ResourceManager).GetStringValue("File_SourceName_1"), CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
 
@@ -174,7 +174,7 @@ Friend Class AU2x6506
             My.Component.ApplicationManager.Application.CommandBars.ExecuteMso("FileSave")
             Dim RtState As AssignedUnit.ReadyState
             RtState = My.Component.InitComplete.FinalTasks(Me.Resources, Me.Paths)
-            If RtState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If RtState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return RtState
             End If
@@ -201,7 +201,7 @@ Friend Class AU2x6506
 
             Dim RtState As AssignedUnit.ReadyState
             RtState = My.Component.PreTest.CommonTasks(Me.Resources)
-            If RtState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If RtState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return RtState
             End If
@@ -210,47 +210,47 @@ Friend Class AU2x6506
 
             RtState = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, presentation, CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
 
-            If RtState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If RtState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return RtState
             End If
             RtState = My.Component.PreTest.IsPresentationActive(Me.Resources, presentation)
-            If RtState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If RtState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return RtState
             End If
             RtState = My.Component.PreTest.TagOk(Me.Resources, presentation)
-            If RtState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If RtState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return RtState
             End If
 
             RtState = My.Component.PreTest.SlidesOk(Me.Resources, presentation, 5)
-            If RtState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If RtState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return RtState
             End If
             RtState = My.Component.PreTest.NumberDesignsOk(Me.Resources, presentation, 2)
-            If RtState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If RtState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return RtState
             End If
             ' shapeCount comes from InitComplete. A zero value would mean InitComplete did not
             ' run.
             RtState = My.Component.PreTest.TagShapesDesignsOk(Me.Resources, presentation, shapeCount)
-            If RtState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If RtState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return RtState
             End If
             ' The parentheses make VB pass a copy of the reference, so even a ByRef parameter
             ' cannot replace the presentation field here.
             RtState = My.Component.PreTest.TagDesignsLayoutSMOk(Me.Resources, (presentation), 0, 0)
-            If RtState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If RtState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return RtState
             End If
             RtState = My.Component.PreTest.FinalTasks(Me.Resources)
-            If RtState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If RtState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return RtState
             End If
@@ -293,7 +293,7 @@ Friend Class AU2x6506
                 result.Score = 0
                 result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_A")
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyOk)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' This is checked before the placeholder count, so an inserted picture gives
@@ -303,7 +303,7 @@ Friend Class AU2x6506
 
                 result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_C")
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyOk)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' From here on at least one new placeholder exists, so placeHolderShape is set.
@@ -312,7 +312,7 @@ Friend Class AU2x6506
 
                 result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_B")
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyOk)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' After this check exactly one new placeholder exists and no other new shape does,
@@ -322,7 +322,7 @@ Friend Class AU2x6506
 
                 result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_D")
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyOk)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Both sides are lowered, so the prefix match ignores case. A ClipArt placeholder
@@ -332,7 +332,7 @@ Friend Class AU2x6506
 
                 result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_E")
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_E")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyOk)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             If placeHolderShape.Name.ToLower.StartsWith("ClipArt Placeholder".ToLower) Then
@@ -340,7 +340,7 @@ Friend Class AU2x6506
 
                 result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_F")
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_F")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyOk)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             result.Score = 100
@@ -367,7 +367,7 @@ Friend Class AU2x6506
 
         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
 
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyOk)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As AssignedUnit.ReadyState
@@ -377,12 +377,12 @@ Friend Class AU2x6506
 
             Dim RtState As AssignedUnit.ReadyState
             RtState = My.Component.TestComplete.CommonTasks(Me.Resources)
-            If RtState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If RtState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only a Failed state triggers the folder-wide close. Any other non-Ok state
                 ' goes straight to restoring application settings.
-                If RtState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Failed Then
-                    RtState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFilePath(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-                    If RtState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+                If RtState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                    RtState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+                    If RtState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return RtState
                     End If
@@ -399,7 +399,7 @@ Friend Class AU2x6506
             My.Component.TestComplete.RestoreParamPresentation(userParameters)
             My.Component.TestComplete.CloseWorkingFile(Me.Resources, 1)
             RtState = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If RtState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If RtState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return RtState
             End If
@@ -408,14 +408,14 @@ Friend Class AU2x6506
             ' before the remaining folder files are closed.
             My.Component.TestComplete.RestoreParamApplication(userParameters)
 
-            RtState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFilePath(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-            If RtState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            RtState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+            If RtState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return RtState
             End If
             My.Component.TestComplete.QuitAppForHiddenPresentation()
             RtState = My.Component.TestComplete.FinalTasks(Me.Resources, Me.Paths)
-            If RtState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If RtState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return RtState
             End If

@@ -49,13 +49,13 @@ Friend Class AU2x6507
             result = My.Component.PreInit.isApplicationInstalled(Resources)
             ' Each check closes the trace and returns its non-OK state. MyBase.PreInit runs
             ' only when every check returned SERVER_OK.
-            If Not (result.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.SERVER_OK) Then
+            If Not (result.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.Tracehelp.finTrace(Me.GetType.ToString(), "PreInit")
                 Return result
             End If
 
             result = My.Component.PreInit.IsDialogBoxClosed(Resources)
-            If Not (result.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.SERVER_OK) Then
+            If Not (result.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.Tracehelp.finTrace(Me.GetType.ToString(), "PreInit")
                 Return result
             End If
@@ -66,7 +66,7 @@ Friend Class AU2x6507
             ' run.
             userParameters = My.Component.PreInit.SaveParamApplication(Resources)
             result = My.Component.PreInit.FinalTasks(Resources)
-            If Not (result.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.SERVER_OK) Then
+            If Not (result.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.Tracehelp.finTrace(Me.GetType.ToString(), "PreInit")
                 Return result
             End If
@@ -99,7 +99,7 @@ Friend Class AU2x6507
             Dim result As Client.Plugin.Base.AssignedUnit.ReadyState
 
             result = My.Component.Init.CommonTasks(Resources, Paths)
-            If Not (result.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.SERVER_OK) Then
+            If Not (result.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.Tracehelp.finTrace(Me.GetType.ToString(), "Init")
                 Return result
             End If
@@ -179,7 +179,7 @@ Friend Class AU2x6507
                 My.Component.ApplicationManager.Application.CommandBars.ExecuteMso("FileSave")
 
                 Dim result As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.InitComplete.FinalTasks(Resources, Paths)
-                If Not (result.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.SERVER_OK) Then
+                If Not (result.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                     Tools.Tracehelp.finTrace(Me.GetType.ToString(), "InitComplete")
                     Return result
                 End If
@@ -211,7 +211,7 @@ Friend Class AU2x6507
             Dim result As Client.Plugin.Base.AssignedUnit.ReadyState
 
             result = My.Component.PreTest.CommonTasks(Resources)
-            If Not (result.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.SERVER_OK) Then
+            If Not (result.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.Tracehelp.finTrace(Me.GetType.ToString(), "PreTest")
                 Return result
             End If
@@ -220,13 +220,13 @@ Friend Class AU2x6507
             '---------------------- Ouverture du localfile Finale ----------------------------------------------
             My.Component.ApplicationManager.Activate(False)
             result = My.Component.PreTest.GetPresentation(Resources, Paths, presentation, Resources.GetStringValue("File_DestinationName_1"))
-            If Not (result.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.SERVER_OK) Then
+            If Not (result.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.Tracehelp.finTrace(Me.GetType.ToString(), "PreTest")
                 Return result
             End If
 
             result = My.Component.PreTest.IsPresentationActive(Resources, presentation)
-            If Not (result.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.SERVER_OK) Then
+            If Not (result.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.Tracehelp.finTrace(Me.GetType.ToString(), "PreTest")
                 Return result
             End If
@@ -234,13 +234,13 @@ Friend Class AU2x6507
             '---------------------- Tests Présentation ----------------------------------------------
 
             result = My.Component.PreTest.TagOk(Resources, presentation)
-            If Not (result.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.SERVER_OK) Then
+            If Not (result.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.Tracehelp.finTrace(Me.GetType.ToString(), "PreTest")
                 Return result
             End If
 
             result = My.Component.PreTest.SlidesOk(Resources, presentation, 5)
-            If Not (result.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.SERVER_OK) Then
+            If Not (result.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.Tracehelp.finTrace(Me.GetType.ToString(), "PreTest")
                 Return result
             End If
@@ -248,7 +248,7 @@ Friend Class AU2x6507
             ' Test reads Designs(1) and Designs(2) directly, so this check must pass before
             ' Test runs or the indexing fails.
             result = My.Component.PreTest.NumberDesignsOk(Resources, presentation, 2)
-            If Not (result.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.SERVER_OK) Then
+            If Not (result.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.Tracehelp.finTrace(Me.GetType.ToString(), "PreTest")
                 Return result
             End If
@@ -256,13 +256,13 @@ Friend Class AU2x6507
             ' Compares against the count recorded in InitComplete, so InitComplete must have
             ' run on this same instance.
             result = My.Component.PreTest.TagShapesDesignsOk(Resources, presentation, shapeCount)
-            If Not (result.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.SERVER_OK) Then
+            If Not (result.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.Tracehelp.finTrace(Me.GetType.ToString(), "PreTest")
                 Return result
             End If
 
             result = My.Component.PreTest.FinalTasks(Resources)
-            If Not (result.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.SERVER_OK) Then
+            If Not (result.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.Tracehelp.finTrace(Me.GetType.ToString(), "PreTest")
                 Return result
             End If
@@ -293,13 +293,13 @@ Friend Class AU2x6507
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_C")
                 Tools.Tracehelp.finTrace(Me.GetType.ToString(), "Test", "Html_Response_C")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.SERVER_OK)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             If (presentation.Designs(2).SlideMaster.Background.Fill.Type <> Microsoft.Office.Core.MsoFillType.msoFillPicture) And (presentation.Designs(2).SlideMaster.Background.Fill.Type <> Microsoft.Office.Core.MsoFillType.msoFillTextured) Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_A")
                 Tools.Tracehelp.finTrace(Me.GetType.ToString(), "Test", "Html_Response_A")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.SERVER_OK)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             ' Only a picture fill on the second design reaches this check. Its transparency
             ' must equal EXPECTED_TRANSPARENCY exactly. Any other value, including the 0 left
@@ -308,7 +308,7 @@ Friend Class AU2x6507
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 Tools.Tracehelp.finTrace(Me.GetType.ToString(), "Test", "Html_Response_B")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.SERVER_OK)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             ' The first design's master must still have a solid fill. Changing it instead of,
             ' or as well as, the second design gives Html_Response_D.
@@ -316,7 +316,7 @@ Friend Class AU2x6507
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_D")
                 Tools.Tracehelp.finTrace(Me.GetType.ToString(), "Test", "Html_Response_D")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.SERVER_OK)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Reached only when all four checks pass. Every failure path sets Score to 0 and
@@ -339,7 +339,7 @@ Friend Class AU2x6507
         End Try
 
         Tools.Tracehelp.finTrace(Me.GetType.ToString(), "Test", "Ok")
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.SERVER_OK)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -350,13 +350,13 @@ Friend Class AU2x6507
             Dim result As Client.Plugin.Base.AssignedUnit.ReadyState
 
             result = My.Component.TestComplete.CommonTasks(Resources)
-            If Not (result.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.SERVER_OK) Then
+            If Not (result.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 ' SERVER_KO closes every file in the working and template folders and then
                 ' carries on with the normal cleanup. Any other non-OK state restores the
                 ' application settings and returns at once.
-                If result.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.SERVER_KO Then ' il faut faire la procedure complete de resetTestComplete
+                If result.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then ' il faut faire la procedure complete de resetTestComplete
                     Dim reset As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If Not (reset.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.SERVER_OK) Then
+                    If Not (reset.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                         Tools.Tracehelp.finTrace(Me.GetType.ToString(), "TestComplete")
                         Return reset
                     End If
@@ -378,14 +378,14 @@ Friend Class AU2x6507
             ' When other files cannot be closed, the application settings are not restored and
             ' the remaining cleanup steps are skipped.
             result = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If Not (result.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.SERVER_OK) Then
+            If Not (result.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.Tracehelp.finTrace(Me.GetType.ToString(), "TestComplete")
                 Return result
             End If
 
             My.Component.TestComplete.RestoreParamApplication(userParameters)
             result = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
-            If Not (result.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.SERVER_OK) Then
+            If Not (result.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.Tracehelp.finTrace(Me.GetType.ToString(), "TestComplete")
                 Return result
             End If
@@ -393,7 +393,7 @@ Friend Class AU2x6507
             ' successfully.
             My.Component.TestComplete.QuitAppForHiddenPresentation()
             result = My.Component.TestComplete.FinalTasks(Resources, Paths)
-            If Not (result.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.SERVER_OK) Then
+            If Not (result.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.Tracehelp.finTrace(Me.GetType.ToString(), "TestComplete")
                 Return result
             End If

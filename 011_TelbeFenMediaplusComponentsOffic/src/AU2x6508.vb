@@ -152,7 +152,7 @@ Friend Class AU2x6508
 
             myFolderInfo = New Client.Plugin.Base.Component.FolderInfos
             myFolderInfo.SourceFolder = Me.Paths.SourceFilePath
-            myFolderInfo.DestinationFolder = Me.Paths.WorkFolder(Me.Resources)
+            myFolderInfo.DestinationFolder = Me.Paths.WorkingFolder(Me.Resources)
             myFileinfo = New Client.Plugin.Base.Component.FileInfos(Me.Resources.GetStringValue("File_SourceName_1"), Me.Resources.GetStringValue("File_DestinationName_1"))
             myFolderInfo.FileInfosList.Add(myFileinfo)
             ' The learner works on a copy in the work folder, so the source exercise file is never
@@ -426,7 +426,7 @@ Friend Class AU2x6508
             ' returning. A Ko state also closes every file in the work and template folders first.
             If retour.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 If retour.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
-                    retour = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+                    retour = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If retour.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
                         Return retour
@@ -454,7 +454,7 @@ Friend Class AU2x6508
 
             My.Component.TestComplete.RestoreParamApplication(userParameters)
 
-            retour = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+            retour = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
             If retour.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return retour

@@ -56,13 +56,13 @@ Friend Class AU2x6509
     ''' <summary>
     ''' Propriété protégée retournant le composant Paths du projet.
     ''' </summary>
-    Protected Shadows Property Paths As Paths
+    Protected Shadows Property Paths As Component.Paths
         Get
             ' Shadows hides the base member with this component's Paths type. The CType throws
             ' InvalidCastException if pioPaths holds an object of another type.
-            Return CType(Me.pioPaths, Paths)
+            Return CType(Me.pioPaths, Component.Paths)
         End Get
-        Set(value As Paths)
+        Set(value As Component.Paths)
             Me.pioPaths = value
         End Set
     End Property
@@ -108,7 +108,7 @@ Friend Class AU2x6509
 
             Dim appProcessName As String = Me.Resources.ApplicationProcessName
             Dim appMgrRmce As Base.V1.AssignedUnit.ResourceManager = Me.Resources
-            Dim paths As Paths = Me.Paths
+            Dim paths As Component.Paths = Me.Paths
 
             My.Component.PreInit.CommonTasks(appProcessName, appMgrRmce, paths)
 
@@ -463,7 +463,7 @@ Friend Class AU2x6509
 
                 ' Files in the folders are closed only for a Nok state. Other non-Ok states skip
                 ' straight to restoring application parameters.
-                If readyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Nok Then
+                If readyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim readyStateClose As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
 
                     ' If closing fails, its own state is returned instead of the state from

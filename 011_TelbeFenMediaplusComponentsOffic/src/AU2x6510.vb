@@ -57,14 +57,14 @@ Friend Class AU2x6510
         Try
             'test de presence application
             Dim result As ReadyState = My.Component.PreInit.isApplicationInstalled(Resources)
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return result
             End If
 
             'Test présence de boites de dialogues ouvertes
             result = My.Component.PreInit.IsDialogBoxClosed(Resources)
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return result
             End If
@@ -77,7 +77,7 @@ Friend Class AU2x6510
 
             'taches de fin de cu
             result = My.Component.PreInit.FinalTasks(Resources)
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return result
             End If
@@ -111,7 +111,7 @@ Friend Class AU2x6510
         Try
             'tâches initiales d'initialisation
             Dim Result As ReadyState = My.Component.Init.CommonTasks(Resources, Paths)
-            If Result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If Result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
                 Return Result
             End If
@@ -187,7 +187,7 @@ Friend Class AU2x6510
 
             'tâches finales de l'initialisationcomplete
             Dim Result As ReadyState = My.Component.InitComplete.FinalTasks(Resources, Paths)
-            If Result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If Result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return Result
             End If
@@ -218,7 +218,7 @@ Friend Class AU2x6510
         Try
             'taches communes
             Dim result As ReadyState = My.Component.PreTest.CommonTasks(Resources)
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return result
             End If
@@ -228,7 +228,7 @@ Friend Class AU2x6510
 
             'récupèreation de la presentation
             result = My.Component.PreTest.GetPresentation(Resources, Paths, presentation, Resources.GetStringValue("File_DestinationName_1"))
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return result
             End If
@@ -236,26 +236,26 @@ Friend Class AU2x6510
             'test presence/activation de presentation
 
             result = My.Component.PreTest.IsPresentationActive(Resources, presentation)
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return result
             End If
 
             result = My.Component.PreTest.TagOk(Resources, presentation)
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return result
             End If
 
             result = My.Component.PreTest.SlidesOk(Resources, presentation, 5)
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return result
             End If
 
             'Taches finales de pretest
             result = My.Component.PreTest.FinalTasks(Resources)
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return result
             End If
@@ -302,7 +302,7 @@ Friend Class AU2x6510
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_A")
                 ' A failed answer still returns Ready, because a wrong result is a score, not
                 ' an error state.
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End Try
 
             ' vérifie si la page de garde est active
@@ -310,7 +310,7 @@ Friend Class AU2x6510
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_A")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_A")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' verifie la presence d'éléments
@@ -334,7 +334,7 @@ Friend Class AU2x6510
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' verifie la presence d'éléments essentiels
@@ -342,7 +342,7 @@ Friend Class AU2x6510
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_C")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
             ' affichage du message bien joué si 0 erreurs
             result.Score = 100
@@ -362,7 +362,7 @@ Friend Class AU2x6510
             docWindow = Nothing
         End Try
         TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
-        Return New ReadyState(ReadyState.EnuReadyState.Ready)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
     End Function
 
     ''' <summary>
@@ -378,16 +378,16 @@ Friend Class AU2x6510
             Dim Result As ReadyState = My.Component.TestComplete.CommonTasks(Resources)
             ' On Failed, every file in the folders is closed first. Any other non-Ready state
             ' skips that step and only restores the application settings before returning.
-            If Result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If Result.ReadyState <> ReadyState.EnuReadyState.Ok Then
 
                 ' Tentative de fermeture de toutes les présentations ouvertes au cours de l'exécution 
 
-                If Result.ReadyState = ReadyState.EnuReadyState.Failed Then
+                If Result.ReadyState = ReadyState.EnuReadyState.Ko Then
 
                     ' A non-Ready result here returns at once, before the application settings
                     ' are restored.
                     Result = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If Result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+                    If Result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return Result
                     End If
@@ -413,7 +413,7 @@ Friend Class AU2x6510
                 ' Fermeture des présentations contenues dans les dossiers /source et /Template
 
                 Result = My.Component.TestComplete.CloseOtherFiles(Resources)
-                If Result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+                If Result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                     TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                     Return Result
                 End If
@@ -423,7 +423,7 @@ Friend Class AU2x6510
 
                 'tâches communes
                 Result = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                If Result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+                If Result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                     TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                     Return Result
                 End If
@@ -440,7 +440,7 @@ Friend Class AU2x6510
             Result = My.Component.TestComplete.FinalTasks(Resources, Paths)
             ' FinalTasks and the base TestComplete are reached only from the Ready branch
             ' above.
-            If Result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If Result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return Result
             End If

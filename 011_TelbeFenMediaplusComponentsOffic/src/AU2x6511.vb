@@ -69,14 +69,14 @@ Friend Class AU2x6511
             Dim ios As AssignedUnit.ReadyState
 
             ios = My.Component.PreInit.isApplicationInstalled(Resources)
-            If ios.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOK Then
+            If ios.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return ios
             End If
 
             ' On vérifie que l'AU ne possède à elle seul aucune boite de dialogue ouverte.
             ios = My.Component.PreInit.IsDialogBoxClosed(Resources)
-            If ios.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOK Then
+            If ios.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return ios
             End If
@@ -89,7 +89,7 @@ Friend Class AU2x6511
 
             ' Les tâches de fin de préinit.
             ios = My.Component.PreInit.FinalTasks(Resources)
-            If ios.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOK Then
+            If ios.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return ios
             End If
@@ -121,7 +121,7 @@ Friend Class AU2x6511
         Try
             ' Tâches communes aux initialisations.
             Dim ios As AssignedUnit.ReadyState = My.Component.Init.CommonTasks(Resources, Paths)
-            If ios.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOK Then
+            If ios.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Init")
                 Return ios
             End If
@@ -217,7 +217,7 @@ Friend Class AU2x6511
 
             ' Les tâches de fin de init complete.
             ios = My.Component.InitComplete.FinalTasks(Me.Resources, Me.Paths)
-            If ios.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOK Then
+            If ios.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return ios
             End If
@@ -245,7 +245,7 @@ Friend Class AU2x6511
         Try
             ' Tâches communes aux initialisations, tests de conformité, et autres. 
             ios = My.Component.PreTest.CommonTasks(Resources)
-            If ios.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOK Then
+            If ios.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ios
             End If
@@ -255,28 +255,28 @@ Friend Class AU2x6511
             ' The working presentation is located by the first file's destination name, the
             ' same file Init opened into presentation.
             ios = My.Component.PreTest.GetPresentation(Resources, Paths, presentation, Resources.GetStringValue("File_DestinationName_1"))
-            If ios.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOK Then
+            If ios.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ios
             End If
 
             ' La présentation existe-t-elle, est-elle active ?
             ios = My.Component.PreTest.IsPresentationActive(Resources, presentation)
-            If ios.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOK Then
+            If ios.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ios
             End If
 
             ' Pre-Check Tags
             ios = My.Component.PreTest.TagOk(Resources, presentation)
-            If ios.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOK Then
+            If ios.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ios
             End If
 
             ' Les tâches de fin de pretest.
             ios = My.Component.PreTest.FinalTasks(Resources)
-            If ios.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOK Then
+            If ios.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ios
             End If
@@ -319,7 +319,7 @@ Friend Class AU2x6511
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
                 ' ReadyOK means the test ran. A failed exercise is reported only through a
                 ' score of 0 and the message.
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyOK) 'Le test est fini
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok) 'Le test est fini
             End If
 
             ' Vérification des tags dans le working file.
@@ -327,14 +327,14 @@ Friend Class AU2x6511
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyOK) 'Le test est fini
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok) 'Le test est fini
             End If
 
             If tag.CheckTag(presentation.Slides(4), Resources.GetStringValue("Var_TagSlide2File2")) = False Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_C")
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyOK) 'Le test est fini
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok) 'Le test est fini
             End If
 
             ' Vérifie que le fichier tag est ouvert.
@@ -349,7 +349,7 @@ Friend Class AU2x6511
                         result.Score = 0
                         result.Message = Resources.GetStringValue("Html_Response_D")
                         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
-                        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyOK) 'Le test est fini
+                        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok) 'Le test est fini
                     End If
                 End If
             Next
@@ -363,7 +363,7 @@ Friend Class AU2x6511
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_E")
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_E")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyOK) 'Le test est fini
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok) 'Le test est fini
             End If
 
             ' Score 100%.
@@ -385,7 +385,7 @@ Friend Class AU2x6511
         End Try
 
         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyOK) 'Le test est fini
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok) 'Le test est fini
     End Function
 
     Public Overrides Function TestComplete() As AssignedUnit.ReadyState
@@ -397,14 +397,14 @@ Friend Class AU2x6511
             ios = My.Component.TestComplete.CommonTasks(Resources)
 
             ' On vérifie que le filerecovery est inactif.
-            If ios.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOK Then
+            If ios.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only ReadyKO triggers closing the files in the working folders. Any other
                 ' non-OK state goes straight to restoring the application settings. If that
                 ' closing fails, the method returns before the settings are restored.
-                If ios.ReadyState = AssignedUnit.ReadyState.EnuReadyState.ReadyKO Then
+                If ios.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     ' On ferme les fichiers ouverts dans jalralor qui peuvent rester ouvert si l'utilisateur a refusé le filerecovery.
                     ios = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If ios.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOK Then
+                    If ios.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return ios
                     End If
@@ -423,7 +423,7 @@ Friend Class AU2x6511
 
             ' On ferme tous les autres fichiers ouverts.
             ios = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If ios.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOK Then
+            If ios.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return ios
             End If
@@ -433,7 +433,7 @@ Friend Class AU2x6511
 
             ' Ferme les fichiers ouverts dans jalralor qui resteraient ouverts.
             ios = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-            If ios.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOK Then
+            If ios.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return ios
             End If
@@ -443,7 +443,7 @@ Friend Class AU2x6511
 
             ' Tâche obligatoire de fin du testcomplete.
             ios = My.Component.TestComplete.FinalTasks(Resources, Paths)
-            If ios.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOK Then
+            If ios.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return ios
             End If

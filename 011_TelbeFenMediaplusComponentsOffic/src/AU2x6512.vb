@@ -1,6 +1,6 @@
 #Region " Imports "
 Imports TelbeFen.Common.Exceptions
-Imports Ms = Microsoft.Office.Interop.PowerPoint
+Imports MsPowerPoint = Microsoft.Office.Interop.PowerPoint
 Imports Mscore = Microsoft.Office.Core
 Imports AssignedUnit = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit
 Imports Interfaces = TelbeFen.Mediaplus.Client.Plugin.Interfaces
@@ -20,7 +20,7 @@ Friend Class AU2x6512
 
 #Region " Variables Globales "
     ' Objet Présentation
-    Private presentation As Ms.Presentation = Nothing
+    Private presentation As MsPowerPoint.Presentation = Nothing
 
 #End Region
 
@@ -173,7 +173,7 @@ Friend Class AU2x6512
             ' Maximizing uses ActiveWindow, which assumes the presentation opened just above
             ' is the active window. The presentation was opened read-write, not untitled, and
             ' with a window. If Open returned Nothing, the window is left unchanged.
-            If Not (Me.presentation Is Nothing) Then My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Ms.PpWindowState.ppWindowMaximized
+            If Not (Me.presentation Is Nothing) Then My.Component.ApplicationManager.Application.ActiveWindow.WindowState = MsPowerPoint.PpWindowState.ppWindowMaximized
 
             ' Presentation settings are saved only after the file is open and the window is
             ' set.
@@ -217,7 +217,7 @@ Friend Class AU2x6512
 
 
             'Met le focus sur la première slide de la présentation             
-            My.Component.InitComplete.ActiveSlide(Ms.PpViewType.ppViewNormal, 1, True)
+            My.Component.InitComplete.ActiveSlide(MsPowerPoint.PpViewType.ppViewNormal, 1, True)
 
             ' On sauvegarde le fichier
             My.Component.ApplicationManager.Application.CommandBars.ExecuteMso("FileSave")
@@ -427,9 +427,9 @@ Friend Class AU2x6512
 
             ' When common tasks are not Ok, only the application settings are restored before
             ' returning. The presentation settings are not restored on this path. Folder files
-            ' are closed first only when the state is Skipped.
+            ' are closed first only when the state is Ko.
             If tmpReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                If tmpReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Skipped Then
+                If tmpReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim tmpCloseState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If tmpCloseState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -74,7 +74,7 @@ Friend Class AU2x6513
             ' The application must be installed and free of open dialog boxes before the
             ' shared tasks and the settings capture run.
             rs = My.Component.PreInit.isApplicationInstalled(Me.Resources)
-            If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyState_Ok Then
+            If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Every early return calls FinTrace so that each DebutTrace is paired with one
                 ' end trace.
                 Components.Office.V2013.Powerpoint.AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
@@ -82,7 +82,7 @@ Friend Class AU2x6513
             End If
 
             rs = My.Component.PreInit.IsDialogBoxClosed(Me.Resources)
-            If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyState_Ok Then
+            If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Components.Office.V2013.Powerpoint.AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return rs
             End If
@@ -94,7 +94,7 @@ Friend Class AU2x6513
             userParameters = My.Component.PreInit.SaveParamApplication(Me.Resources)
 
             rs = My.Component.PreInit.FinalTasks(Me.Resources)
-            If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyState_Ok Then
+            If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Components.Office.V2013.Powerpoint.AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return rs
             End If
@@ -134,7 +134,7 @@ Friend Class AU2x6513
 
             Dim rs As AssignedUnit.ReadyState
             rs = My.Component.Init.CommonTasks(Me.Resources, Me.Paths)
-            If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyState_Ok Then
+            If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Components.Office.V2013.Powerpoint.AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Init")
                 Return rs
             End If
@@ -232,7 +232,7 @@ Friend Class AU2x6513
             My.Component.ApplicationManager.Application.CommandBars.ExecuteMso("FileSave")
 
             rs = My.Component.InitComplete.FinalTasks(Me.Resources, Me.Paths)
-            If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyState_Ok Then
+            If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Components.Office.V2013.Powerpoint.AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return rs
             End If
@@ -272,7 +272,7 @@ Friend Class AU2x6513
             Dim rs As AssignedUnit.ReadyState
 
             rs = My.Component.PreTest.CommonTasks(Me.Resources)
-            If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyState_Ok Then
+            If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Components.Office.V2013.Powerpoint.AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return rs
             End If
@@ -282,20 +282,20 @@ Friend Class AU2x6513
 
             ' permet de récuperer l'objet de type presentation sur lequel on va travailler
             rs = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, presentation, Me.Resources.GetStringValue("File_DestinationName_1"))
-            If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyState_Ok Then
+            If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Components.Office.V2013.Powerpoint.AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return rs
             End If
 
             ' Vérifier que la présentation n'est pas active.
             rs = My.Component.PreTest.IsPresentationActive(Me.Resources, presentation)
-            If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyState_Ok Then
+            If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Components.Office.V2013.Powerpoint.AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return rs
             End If
 
             rs = My.Component.PreTest.TagOk(Me.Resources, presentation)
-            If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyState_Ok Then
+            If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Components.Office.V2013.Powerpoint.AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return rs
             End If
@@ -303,7 +303,7 @@ Friend Class AU2x6513
             ' Slide 8 is the exercise slide. It must match the slide tagged in InitComplete
             ' and counted in Test, or the checks look at different slides.
             rs = My.Component.PreTest.SlidesOk(Me.Resources, presentation, 8)
-            If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyState_Ok Then
+            If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Components.Office.V2013.Powerpoint.AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return rs
             End If
@@ -311,7 +311,7 @@ Friend Class AU2x6513
             ' The presentation must still have exactly one design, the one whose layout was
             ' tagged in InitComplete.
             rs = My.Component.PreTest.NumberDesignsOk(Me.Resources, presentation, 1)
-            If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyState_Ok Then
+            If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Components.Office.V2013.Powerpoint.AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return rs
             End If
@@ -319,13 +319,13 @@ Friend Class AU2x6513
             ' This uses the same slide number, 8, as the tagging in InitComplete and the count
             ' in Test.
             rs = My.Component.PreTest.NewShapeInMask(Me.Resources, 1, presentation, 8, 0, 0)
-            If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyState_Ok Then
+            If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Components.Office.V2013.Powerpoint.AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return rs
             End If
 
             rs = My.Component.PreTest.FinalTasks(Me.Resources)
-            If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyState_Ok Then
+            If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Components.Office.V2013.Powerpoint.AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return rs
             End If
@@ -378,14 +378,14 @@ Friend Class AU2x6513
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_A")
                 Components.Office.V2013.Powerpoint.AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_A")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyState_Ok)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             If countAutoShape > 1 Then
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_B")
                 Components.Office.V2013.Powerpoint.AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyState_Ok)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' objet OLE au lieu d'un média
@@ -396,7 +396,7 @@ Friend Class AU2x6513
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_E")
                 Components.Office.V2013.Powerpoint.AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_E")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyState_Ok)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' mauvais type de forme
@@ -405,7 +405,7 @@ Friend Class AU2x6513
                     result.Score = 0
                     result.Message = Me.Resources.GetStringValue("Html_Response_D")
                     Components.Office.V2013.Powerpoint.AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_D")
-                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyState_Ok)
+                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
             End If
 
@@ -415,7 +415,7 @@ Friend Class AU2x6513
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_A")
                 Components.Office.V2013.Powerpoint.AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_A")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyState_Ok)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' The expected shape name is File_DestinationName_2 up to its first dot. For
@@ -425,7 +425,7 @@ Friend Class AU2x6513
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_C")
                 Components.Office.V2013.Powerpoint.AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_C")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyState_Ok)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Lecture automatique
@@ -434,7 +434,7 @@ Friend Class AU2x6513
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_F")
                 Components.Office.V2013.Powerpoint.AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_F")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyState_Ok)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Reaching this line means every check above passed: exactly one shape, a movie,
@@ -460,7 +460,7 @@ Friend Class AU2x6513
         End Try
 
         Components.Office.V2013.Powerpoint.AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyState_Ok)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -482,12 +482,12 @@ Friend Class AU2x6513
             ' folders. Any other state goes straight to restoring the application settings.
             ' The returned state is the close result after a Cancel, otherwise the original
             ' one.
-            If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyState_Ok Then
+            If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Ferme tous les fichiers se trouvant dans le dossier JALRALOR sur le disque
-                If rs.ReadyState = AssignedUnit.ReadyState.EnuReadyState.ReadyState_Cancel Then
+                If rs.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     rs = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
 
-                    If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyState_Ok Then
+                    If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Components.Office.V2013.Powerpoint.AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return rs
                     End If
@@ -507,7 +507,7 @@ Friend Class AU2x6513
             ' Fermer les autres fichiers ouverts par l'utilisateur qui ne seront pas visés par le testcomplete
             rs = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
             ' Returning here skips the application restore and the folder cleanup below.
-            If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyState_Ok Then
+            If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Components.Office.V2013.Powerpoint.AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return rs
             End If
@@ -517,7 +517,7 @@ Friend Class AU2x6513
 
             ' Ferme tous les fichiers se trouvant dans le dossier JALRALOR sur le disque
             rs = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-            If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyState_Ok Then
+            If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Components.Office.V2013.Powerpoint.AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return rs
             End If
@@ -526,7 +526,7 @@ Friend Class AU2x6513
             My.Component.TestComplete.QuitAppForHiddenPresentation()
 
             rs = My.Component.TestComplete.FinalTasks(Me.Resources, Me.Paths)
-            If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyState_Ok Then
+            If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Components.Office.V2013.Powerpoint.AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return rs
             End If

@@ -53,16 +53,16 @@ Class AU2x6514 : Inherits AssignedUnitModel
    Public Overrides Function PreInit() As Client.Plugin.Base.AssignedUnit.ReadyState
       Tracehelp.DebutTrace(Me.GetType.ToString, "PreInit")
       Try
-         Dim rsReturn As AssignedUnit.ReadyState
+         Dim rsReturn As Base.AssignedUnit.ReadyState
          ' Checks run in order and stop at the first state that is not Ok. Every early return
          ' skips the base PreInit.
          rsReturn = My.Component.PreInit.isApplicationInstalled(Resources)
-         If rsReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+         If rsReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
             Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
             Return rsReturn
          End If
          rsReturn = My.Component.PreInit.IsDialogBoxClosed(Resources)
-         If rsReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+         If rsReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
             Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
             Return rsReturn
          End If
@@ -72,7 +72,7 @@ Class AU2x6514 : Inherits AssignedUnitModel
          savedUserParameters = My.Component.PreInit.SaveParamApplication(Resources)
          'Actions en fin de preinit
          rsReturn = My.Component.PreInit.FinalTasks(Resources)
-         If rsReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+         If rsReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
             Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
             Return rsReturn
          End If
@@ -98,10 +98,10 @@ Class AU2x6514 : Inherits AssignedUnitModel
       Dim folderInfos As TelbeFen.Mediaplus.Client.Plugin.Base.Component.FolderInfos
       Tracehelp.DebutTrace(Me.GetType.ToString, "Init")
       Try
-         Dim rsReturn As AssignedUnit.ReadyState
+         Dim rsReturn As Base.AssignedUnit.ReadyState
          'Actions communes aux unités
          rsReturn = My.Component.Init.CommonTasks(Resources, Paths)
-         If rsReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+         If rsReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
             Tracehelp.FinTrace(Me.GetType.ToString, "Init")
             Return rsReturn
          End If
@@ -154,7 +154,7 @@ Class AU2x6514 : Inherits AssignedUnitModel
    Public Overrides Function InitComplete() As Client.Plugin.Base.AssignedUnit.ReadyState
       Tracehelp.DebutTrace(Me.GetType.ToString, "InitComplete")
       Try
-         Dim rsReturn As AssignedUnit.ReadyState
+         Dim rsReturn As Base.AssignedUnit.ReadyState
          'Actions communes aux unités
          My.Component.InitComplete.CommonTasks(currentPresentation)
          ' Activer la diapositive cible
@@ -164,7 +164,7 @@ Class AU2x6514 : Inherits AssignedUnitModel
          My.Component.InitComplete.TagShapes(currentPresentation, 8, False)
          My.Component.ApplicationManager.Application.CommandBars.ExecuteMso("FileSave")
          rsReturn = My.Component.InitComplete.FinalTasks(Resources, Paths)
-         If rsReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+         If rsReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
             Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
             Return rsReturn
          End If
@@ -189,10 +189,10 @@ Class AU2x6514 : Inherits AssignedUnitModel
    Public Overrides Function PreTest() As Client.Plugin.Base.AssignedUnit.ReadyState
       Tracehelp.DebutTrace(Me.GetType.ToString, "PreTest")
       Try
-         Dim rsReturn As AssignedUnit.ReadyState
+         Dim rsReturn As Base.AssignedUnit.ReadyState
          'Actions communes aux unités
          rsReturn = My.Component.PreTest.CommonTasks(Resources)
-         If rsReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+         If rsReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
             Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
             Return rsReturn
          End If
@@ -200,22 +200,22 @@ Class AU2x6514 : Inherits AssignedUnitModel
          My.Component.ApplicationManager.Activate(False)
 
          rsReturn = My.Component.PreTest.GetPresentation(Resources, Paths, currentPresentation, Resources.GetStringValue("File_DestinationName_1"))
-         If rsReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+         If rsReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
             Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
             Return rsReturn
          End If
          rsReturn = My.Component.PreTest.IsPresentationActive(Resources, currentPresentation)
-         If rsReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+         If rsReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
             Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
             Return rsReturn
          End If
          rsReturn = My.Component.PreTest.TagOk(Resources, currentPresentation)
-         If rsReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+         If rsReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
             Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
             Return rsReturn
          End If
          rsReturn = My.Component.PreTest.SlidesOk(Resources, currentPresentation, 8)
-         If rsReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+         If rsReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
             Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
             Return rsReturn
          End If
@@ -225,21 +225,21 @@ Class AU2x6514 : Inherits AssignedUnitModel
          ' everywhere in this class.
          currentShapeState = shapeTag.CheckPresentationShape(currentPresentation, 8, Resources.GetStringValue("Var_TagVideo"), True)
          rsReturn = My.Component.PreTest.IsFormDeleted(Resources, currentPresentation, 8, currentShapeState, Nothing)
-         If rsReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+         If rsReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
             Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
             Return rsReturn
          End If
          ' A video that was deleted or grouped must be rejected here. If it got through, Test
          ' would index a shape that is no longer the tagged video.
          rsReturn = My.Component.PreTest.IsFormGrouped(Resources, currentPresentation, 8, currentShapeState)
-         If rsReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+         If rsReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
             Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
             Return rsReturn
          End If
 
          'Actions à la fin du pré-test
          rsReturn = My.Component.PreTest.FinalTasks(Resources)
-         If rsReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+         If rsReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
             Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
             Return rsReturn
          End If
@@ -318,18 +318,18 @@ Class AU2x6514 : Inherits AssignedUnitModel
    Public Overrides Function TestComplete() As Client.Plugin.Base.AssignedUnit.ReadyState
       Tracehelp.DebutTrace(Me.GetType.ToString, "TestComplete")
       Try
-         Dim rsReturn As AssignedUnit.ReadyState
+         Dim rsReturn As Base.AssignedUnit.ReadyState
          rsReturn = My.Component.TestComplete.CommonTasks(Resources)
 
          ' When the common tasks fail, the normal closing sequence is skipped. Only an Error
          ' state closes the open files first. In every failure case the application settings
          ' saved in PreInit are still restored before returning.
-         If rsReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-            If rsReturn.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Error Then
+         If rsReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+            If rsReturn.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
                ' Fermeture des présentations ouvertes
-               Dim rsClose As AssignedUnit.ReadyState
+               Dim rsClose As Base.AssignedUnit.ReadyState
                rsClose = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-               If rsClose.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+               If rsClose.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                   Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                   Return rsClose
                End If
@@ -346,7 +346,7 @@ Class AU2x6514 : Inherits AssignedUnitModel
          My.Component.TestComplete.CloseWorkingFile(Resources, 1)
          ' Fermeture des présentations ouvertes
          rsReturn = My.Component.TestComplete.CloseOtherFiles(Resources)
-         If rsReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+         If rsReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
             Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Return rsReturn
          End If
@@ -355,7 +355,7 @@ Class AU2x6514 : Inherits AssignedUnitModel
          ' Files left in the unit and template folders are closed only after the application
          ' settings are back.
          rsReturn = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-         If rsReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+         If rsReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
             Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Return rsReturn
          End If
@@ -363,7 +363,7 @@ Class AU2x6514 : Inherits AssignedUnitModel
          My.Component.TestComplete.QuitAppForHiddenPresentation()
          'Actions à la fin du testcomplete
          rsReturn = My.Component.TestComplete.FinalTasks(Resources, Paths)
-         If rsReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+         If rsReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
             Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Return rsReturn
          End If

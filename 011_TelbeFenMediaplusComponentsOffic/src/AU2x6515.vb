@@ -59,14 +59,14 @@ Friend Class AU2x6515
 
             '---- Vérification de la présence de l'application ----
             state = My.Component.PreInit.isApplicationInstalled(Me.Resources)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return state
             End If
 
             '--- Vérifie qu'il n'y a aucune boîte de dialogue ouverte ----
             state = My.Component.PreInit.IsDialogBoxClosed(Me.Resources)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return state
             End If
@@ -80,7 +80,7 @@ Friend Class AU2x6515
 
             '---- Tâches finales ----
             state = My.Component.PreInit.FinalTasks(Resources)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return state
             End If
@@ -112,7 +112,7 @@ Friend Class AU2x6515
 
             '---- Tâches communes à toutes les AU ----
             state = My.Component.Init.CommonTasks(Me.Resources, Me.Paths)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Init")
                 Return state
             End If
@@ -196,7 +196,7 @@ Friend Class AU2x6515
 
             Dim catchResult As AssignedUnit.ReadyState
             catchResult = My.Component.InitComplete.FinalTasks(Me.Resources, Me.Paths)
-            If catchResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If catchResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return catchResult
             End If
@@ -233,7 +233,7 @@ Friend Class AU2x6515
             Dim state As AssignedUnit.ReadyState
             '---- Tâches communes à toutes les AU ----
             state = My.Component.PreTest.CommonTasks(Me.Resources)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return state
             End If
@@ -243,7 +243,7 @@ Friend Class AU2x6515
 
             '---- Récupère la présentation ouverte ----
             state = My.Component.PreTest.GetPresentation(Me.Resources, Paths, Me.presentation, CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return state
             End If
@@ -256,35 +256,35 @@ Friend Class AU2x6515
 
             '---- Vérifie que la présentation est active ----
             state = My.Component.PreTest.IsPresentationActive(Me.Resources, Me.presentation)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return state
             End If
 
             '---- Vérifie qu'aucun tag n'a été modifié ----
             state = My.Component.PreTest.TagOk(Me.Resources, Me.presentation)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return state
             End If
 
             '---- Vérifie le nombre de diapositives ----
             state = My.Component.PreTest.SlidesOk(Me.Resources, Me.presentation, 8)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return state
             End If
 
             '---- Vérifie le nombre de shape dans le masque autre que pour le titre ----
             state = My.Component.PreTest.NewShapeInMask(Me.Resources, 1, Me.presentation, 1, 0, 0)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return state
             End If
 
             '---- Tâches finales ----
             state = My.Component.PreTest.FinalTasks(Me.Resources)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return state
             End If
@@ -346,14 +346,14 @@ Friend Class AU2x6515
                 result.Score = 0
                 result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_A")
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_A")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             If iCount > 1 Then
                 result.Score = 0
                 result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_B")
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Reached only when exactly one candidate was found, so shape is not Nothing here.
@@ -361,7 +361,7 @@ Friend Class AU2x6515
                 result.Score = 0
                 result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_C")
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Only the mouse-over action settings are inspected; settings for a mouse click
@@ -371,7 +371,7 @@ Friend Class AU2x6515
                 result.Score = 0
                 result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_D")
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_D")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' The sound's name must equal the destination name of the second file copied in
@@ -382,7 +382,7 @@ Friend Class AU2x6515
                 result.Score = 0
                 result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_F")
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_F")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Besides playing the sound, the mouse-over must trigger no action.
@@ -390,7 +390,7 @@ Friend Class AU2x6515
                 result.Score = 0
                 result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_E")
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_E")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             result.Score = 100
@@ -428,7 +428,7 @@ Friend Class AU2x6515
         End Try
 
         Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -440,16 +440,16 @@ Friend Class AU2x6515
             Dim state As AssignedUnit.ReadyState
             '---- Tâches communes à toutes les AU ----
             state = My.Component.TestComplete.CommonTasks(Me.Resources)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On a Warning, files opened in the folders are closed before the application
                 ' settings are restored. On any other non-OK state, only the settings are
                 ' restored. In both cases the presentation settings are not restored and the
                 ' state is returned as it is.
-                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Warning Then
+                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     '--- Ferme les fichiers ayant été ouverts automatiquement ----
                     Dim ReadyStateCatch As AssignedUnit.ReadyState
-                    ReadyStateCatch = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.DestinationFilePath, Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-                    If ReadyStateCatch.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+                    ReadyStateCatch = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+                    If ReadyStateCatch.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return ReadyStateCatch
                     End If
@@ -468,7 +468,7 @@ Friend Class AU2x6515
 
             '--- Ferme les fichiers ayant été ouverts automatiquement ----
             state = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return state
             End If
@@ -478,8 +478,8 @@ Friend Class AU2x6515
             My.Component.TestComplete.RestoreParamApplication(Me.userParameters)
 
             '--- Ferme les fichiers ayant été ouverts automatiquement ----
-            state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.DestinationFilePath, Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return state
             End If
@@ -489,7 +489,7 @@ Friend Class AU2x6515
 
             '---- Tâches finales ----
             state = My.Component.TestComplete.FinalTasks(Me.Resources, Me.Paths)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return state
             End If

@@ -82,14 +82,14 @@ Friend Class AU2x6516
             iomReadyState = My.Component.PreInit.isApplicationInstalled(Resources)
             ' Each check returns early with its own state, so later steps such as saving user
             ' settings never run on an unready application.
-            If iomReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.yes Then
+            If iomReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return iomReadyState
             End If
 
             'Teste que la boite de dialogue powerpoint est fermé
             iomReadyState = My.Component.PreInit.IsDialogBoxClosed(Resources)
-            If iomReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.yes Then
+            If iomReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return iomReadyState
             End If
@@ -102,7 +102,7 @@ Friend Class AU2x6516
 
             'set Final Tasks
             iomReadyState = My.Component.PreInit.FinalTasks(Resources)
-            If iomReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.yes Then
+            If iomReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return iomReadyState
             End If
@@ -132,7 +132,7 @@ Friend Class AU2x6516
         Dim folderInfos As Client.Plugin.Base.Component.FolderInfos
         Try
             Dim iomReadyState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.Init.CommonTasks(Resources, Paths)
-            If iomReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.yes Then
+            If iomReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "Init")
                 Return iomReadyState
             End If
@@ -208,7 +208,7 @@ Friend Class AU2x6516
             'Final Tasks
             Dim iomReadyState As Client.Plugin.Base.AssignedUnit.ReadyState
             iomReadyState = My.Component.InitComplete.FinalTasks(Resources, Paths)
-            If iomReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.yes Then
+            If iomReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "InitComplete")
                 Return iomReadyState
             End If
@@ -240,7 +240,7 @@ Friend Class AU2x6516
         Tracehelp.DebutTrace(Me.GetType.ToString(), "PreTest")
         Try
             Dim imState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks(Resources)
-            If imState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.yes Then
+            If imState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return imState
             End If
@@ -250,7 +250,7 @@ Friend Class AU2x6516
 
             'Set presentation
             imState = My.Component.PreTest.GetPresentation(Resources, Paths, presentation, Resources.GetStringValue("File_DestinationName_1"))
-            If imState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.yes Then
+            If imState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return imState
             End If
@@ -264,48 +264,48 @@ Friend Class AU2x6516
 
             'Set active
             imState = My.Component.PreTest.IsPresentationActive(Resources, presentation)
-            If imState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.yes Then
+            If imState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return imState
             End If
 
             'Tags Ok
             imState = My.Component.PreTest.TagOk(Resources, presentation)
-            If imState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.yes Then
+            If imState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return imState
             End If
 
             'Slide ok data
             imState = My.Component.PreTest.SlidesOk(Resources, presentation, 8)
-            If imState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.yes Then
+            If imState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return imState
             End If
 
             'Shape JALRALOR1 ok data
             imState = My.Component.PreTest.TagShapeOk(Resources, presentation, 1, "JALRALOR1", shapeStateJALRALOR1, True)
-            If imState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.yes Then
+            If imState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return imState
             End If
 
             'Shape JALRALOR2 ok data
             imState = My.Component.PreTest.TagShapeOk(Resources, presentation, 1, "JALRALOR2", shapeStateJALRALOR2, True)
-            If imState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.yes Then
+            If imState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return imState
             End If
 
             imState = My.Component.PreTest.AnimationVisibleOk(Resources, presentation)
-            If imState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.yes Then
+            If imState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return imState
             End If
 
             'Final Tasks
             imState = My.Component.PreTest.FinalTasks(Resources)
-            If imState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.yes Then
+            If imState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return imState
             End If
@@ -377,12 +377,12 @@ Friend Class AU2x6516
                 Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_A")
                 ' A wrong answer still returns yes, because grading finished and a score of 0
                 ' is a valid outcome. Only real errors leave through the exception path.
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.yes)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             ElseIf intJALRALOR1_Count <> 1 Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_B")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.yes)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'Teste les propriétés d'animation de l'objet animé
@@ -395,7 +395,7 @@ Friend Class AU2x6516
                     result.Score = 0
                     result.Message = Resources.GetStringValue("Html_Response_C")
                     Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_C")
-                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.yes)
+                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
             End With
 
@@ -405,12 +405,12 @@ Friend Class AU2x6516
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_D")
                 Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_D")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.yes)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             ElseIf intJALRALOR2_Count <> 2 Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_E")
                 Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_E")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.yes)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             Else
                 intJALRALOR2shapeIndex = shapeStateJALRALOR2.ShapeIndex
 
@@ -428,7 +428,7 @@ Friend Class AU2x6516
                                 result.Score = 0
                                 result.Message = Resources.GetStringValue("Html_Response_F")
                                 Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_F")
-                                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.yes)
+                                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                             Else
                                 intJALRALOR2_Count = 1
                             End If
@@ -437,7 +437,7 @@ Friend Class AU2x6516
                                 result.Score = 0
                                 result.Message = Resources.GetStringValue("Html_Response_G")
                                 Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_G")
-                                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.yes)
+                                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                             End If
                         End If
                     End If
@@ -449,14 +449,14 @@ Friend Class AU2x6516
                     result.Score = 0
                     result.Message = Resources.GetStringValue("Html_Response_H")
                     Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_H")
-                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.yes)
+                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
                 ElseIf (CType(presentation.Slides(1), Microsoft.Office.Interop.PowerPoint._Slide).TimeLine.MainSequence(1).DisplayName.Trim.ToLower <> CType(presentation.Slides(1), Microsoft.Office.Interop.PowerPoint._Slide).Shapes(intJALRALOR1shapeIndex).TextFrame2.TextRange.Text.ToLower.Trim) Or (CType(presentation.Slides(1), Microsoft.Office.Interop.PowerPoint._Slide).TimeLine.MainSequence(2).DisplayName.Trim.ToLower <> CType(presentation.Slides(1), Microsoft.Office.Interop.PowerPoint._Slide).Shapes(intJALRALOR2shapeIndex).TextFrame2.TextRange.Text.ToLower.Trim) Or (CType(presentation.Slides(1), Microsoft.Office.Interop.PowerPoint._Slide).TimeLine.MainSequence(3).DisplayName.Trim.ToLower <> CType(presentation.Slides(1), Microsoft.Office.Interop.PowerPoint._Slide).Shapes(intJALRALOR2shapeIndex).TextFrame2.TextRange.Text.ToLower.Trim) Then
 
                     result.Score = 0
                     result.Message = Resources.GetStringValue("Html_Response_I")
                     Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_I")
-                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.yes)
+                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
             End If
 
@@ -484,7 +484,7 @@ Friend Class AU2x6516
         End Try
 
         Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Ok")
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.yes)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -493,14 +493,14 @@ Friend Class AU2x6516
         Try
             'Tasks tests
             Dim imState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Resources)
-            If imState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.yes Then
+            If imState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Files in the working folders are closed only on an explicit no. Application
                 ' settings are restored for any non-yes state, and FinalTasks is then skipped.
-                If imState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.no Then
+                If imState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     'Close all files in the Jalralor folder
                     Dim returnState As Client.Plugin.Base.AssignedUnit.ReadyState
                     returnState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If returnState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.yes Then
+                    If returnState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                         Return returnState
                     End If
@@ -522,7 +522,7 @@ Friend Class AU2x6516
 
                 'close all other files
                 imState = My.Component.TestComplete.CloseOtherFiles(Resources)
-                If imState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.yes Then
+                If imState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                     Return imState
                 End If
@@ -531,7 +531,7 @@ Friend Class AU2x6516
 
                 'Close all files in the Jalralor folder
                 imState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                If imState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.yes Then
+                If imState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                     Return imState
                 End If
@@ -542,7 +542,7 @@ Friend Class AU2x6516
 
             'Final Tasks
             imState = My.Component.TestComplete.FinalTasks(Resources, Paths)
-            If imState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.yes Then
+            If imState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return imState
             End If

@@ -137,7 +137,7 @@ Friend Class AU2x6517
             'Copy files from Template folder into Working folder of student 
             aFoldersInfo = New Base.Component.FolderInfos
             aFoldersInfo.SourceFolder = Me.Paths.SourceFilePath
-            aFoldersInfo.DestinationFolder = Me.Paths.WorkingFilePath(Me.Resources)
+            aFoldersInfo.DestinationFolder = Me.Paths.WorkingFolder(Me.Resources)
             aFileInfos = New Base.Component.FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
             aFoldersInfo.FileInfosList.Add(aFileInfos)
             ' The template file File_SourceName_1 is copied into the learner's working folder
@@ -493,7 +493,7 @@ Friend Class AU2x6517
                 ' returning.
                 If aReadyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     'A dialog box has appeared and a closure was requested, we must therefore close all the opened files with a SaveChanges = No
-                    Dim aReactionRestoreFiles As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFilePath(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+                    Dim aReactionRestoreFiles As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If aReactionRestoreFiles.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return aReactionRestoreFiles
@@ -518,7 +518,7 @@ Friend Class AU2x6517
             My.Component.TestComplete.RestoreParamApplication(userParameters)
 
             'Close the files which are opened in the Working folder
-            aReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFilePath(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+            aReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
             If aReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return aReadyState

@@ -114,13 +114,13 @@ Friend Class AU2x6518
 
 			Dim readyState As ReadyState
 			readyState = My.Component.PreInit.isApplicationInstalled(Me.Resources)
-			If (readyState.ReadyState <> ReadyState.EnuReadyState.Ready) Then
+			If (readyState.ReadyState <> ReadyState.EnuReadyState.Ok) Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
 				Return readyState
 			End If
 
 			readyState = My.Component.PreInit.IsDialogBoxClosed(Me.Resources)
-			If (readyState.ReadyState <> ReadyState.EnuReadyState.Ready) Then
+			If (readyState.ReadyState <> ReadyState.EnuReadyState.Ok) Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
 				Return readyState
 			End If
@@ -133,7 +133,7 @@ Friend Class AU2x6518
 
 			' Finalisation de la pré-initialisation
 			readyState = My.Component.PreInit.FinalTasks(Me.Resources)
-			If (readyState.ReadyState <> ReadyState.EnuReadyState.Ready) Then
+			If (readyState.ReadyState <> ReadyState.EnuReadyState.Ok) Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
 				Return readyState
 			End If
@@ -176,7 +176,7 @@ Friend Class AU2x6518
 			' Phases d'initialisation standards
 
             Dim readyState As ReadyState = My.Component.Init.CommonTasks(Me.Resources, Me.Paths)
-			If (readyState.ReadyState <> ReadyState.EnuReadyState.Ready) Then
+			If (readyState.ReadyState <> ReadyState.EnuReadyState.Ok) Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "Init")
 				Return readyState
 			End If
@@ -259,7 +259,7 @@ Friend Class AU2x6518
 
 			' Finalise l'InitComplete
 			Dim readyState As ReadyState = My.Component.InitComplete.FinalTasks(Me.Resources, Me.Paths)
-			If (readyState.ReadyState <> ReadyState.EnuReadyState.Ready) Then
+			If (readyState.ReadyState <> ReadyState.EnuReadyState.Ok) Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
 				Return readyState
 			End If
@@ -302,7 +302,7 @@ Friend Class AU2x6518
 		Try
 
 			Dim readystate As ReadyState = My.Component.PreTest.CommonTasks(Me.Resources)
-			If (readystate.ReadyState <> ReadyState.EnuReadyState.Ready) Then
+			If (readystate.ReadyState <> ReadyState.EnuReadyState.Ok) Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return readystate
 			End If
@@ -313,7 +313,7 @@ Friend Class AU2x6518
 			' - que la présentation est active
 			readystate = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, presentation, Resources.GetStringValue("File_DestinationName_1"))
 
-			If (readystate.ReadyState <> ReadyState.EnuReadyState.Ready) Then
+			If (readystate.ReadyState <> ReadyState.EnuReadyState.Ok) Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return readystate
 			End If
@@ -329,21 +329,21 @@ Friend Class AU2x6518
 			End If
 
 			readystate = My.Component.PreTest.IsPresentationActive(Me.Resources, presentation)
-			If (readystate.ReadyState <> ReadyState.EnuReadyState.Ready) Then
+			If (readystate.ReadyState <> ReadyState.EnuReadyState.Ok) Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return readystate
 			End If
 
 			' - que les différents tags sont présents
 			readystate = My.Component.PreTest.TagOk(Me.Resources, presentation)
-			If (readystate.ReadyState <> ReadyState.EnuReadyState.Ready) Then
+			If (readystate.ReadyState <> ReadyState.EnuReadyState.Ok) Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return readystate
 			End If
 
 			' Nombre de Diapositives
 			readystate = My.Component.PreTest.SlidesOk(Me.Resources, presentation, 8)
-			If (readystate.ReadyState <> ReadyState.EnuReadyState.Ready) Then
+			If (readystate.ReadyState <> ReadyState.EnuReadyState.Ok) Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return readystate
 			End If
@@ -351,7 +351,7 @@ Friend Class AU2x6518
 			' - que les différents tags sont présents
 			readystate = My.Component.PreTest.TagShapeOk(Me.Resources, presentation, 2, "JALRALOR1", shapeStateJALRALOR1, False)
 
-			If (readystate.ReadyState <> ReadyState.EnuReadyState.Ready) Then
+			If (readystate.ReadyState <> ReadyState.EnuReadyState.Ok) Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return readystate
 			End If
@@ -360,27 +360,27 @@ Friend Class AU2x6518
 			' slide 2, both here and throughout Test.
 			readystate = My.Component.PreTest.TagShapeOk(Me.Resources, presentation, 2, "JALRALOR2", shapeStateJALRALOR2, False)
 
-			If (readystate.ReadyState <> ReadyState.EnuReadyState.Ready) Then
+			If (readystate.ReadyState <> ReadyState.EnuReadyState.Ok) Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return readystate
 			End If
 
 			' Le zone de texte contient le nombre prescrit de paragraphes ?
 			readystate = My.Component.PreTest.IsNumberparagraphOK(Me.Resources, presentation, 2, shapeStateJALRALOR2.ShapeIndex, userParameters.NumberParagraph)
-			If (readystate.ReadyState <> ReadyState.EnuReadyState.Ready) Then
+			If (readystate.ReadyState <> ReadyState.EnuReadyState.Ok) Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return readystate
 			End If
 
 			readystate = My.Component.PreTest.AnimationVisibleOk(Me.Resources, presentation)
-			If (readystate.ReadyState <> ReadyState.EnuReadyState.Ready) Then
+			If (readystate.ReadyState <> ReadyState.EnuReadyState.Ok) Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return readystate
 			End If
 
 			' Finalisation du pré-test
 			readystate = My.Component.PreTest.FinalTasks(Me.Resources)
-			If (readystate.ReadyState <> ReadyState.EnuReadyState.Ready) Then
+			If (readystate.ReadyState <> ReadyState.EnuReadyState.Ok) Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return readystate
 			End If
@@ -465,7 +465,7 @@ Friend Class AU2x6518
 				result.Score = 0
 				result.Message = Me.Resources.GetStringValue("Html_Response_B")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
 			End If
 
             ' maxLevel starts from the first paragraph, so the text frame needs at least one
@@ -484,7 +484,7 @@ Friend Class AU2x6518
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_A")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' Le candidat n'a pas fait une construction par niveau
@@ -492,7 +492,7 @@ Friend Class AU2x6518
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_C")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' Any nonzero delay on JALRALOR2 fails, even if every earlier check passed.
@@ -500,14 +500,14 @@ Friend Class AU2x6518
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_D")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
 			If (isAfterEffectValid) Then
 				result.Score = 0
 				result.Message = Me.Resources.GetStringValue("Html_Response_E")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_E")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
 			result.Score = 100
@@ -545,7 +545,7 @@ Friend Class AU2x6518
         ' Trace
         Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
 
-        Return New ReadyState(ReadyState.EnuReadyState.Ready)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -565,13 +565,13 @@ Friend Class AU2x6518
 		Try
 
 			Dim readyState As ReadyState = My.Component.TestComplete.CommonTasks(Resources)
-			If (readyState.ReadyState <> ReadyState.EnuReadyState.Ready) Then
+			If (readyState.ReadyState <> ReadyState.EnuReadyState.Ok) Then
 				' When CommonTasks reports Initializing, the working files are closed before the
 				' user's application settings are restored. The method then returns CommonTasks'
 				' state without going through the normal cleanup below.
-				If (readyState.ReadyState = ReadyState.EnuReadyState.Initializing) Then
+				If (readyState.ReadyState = ReadyState.EnuReadyState.Ko) Then
 					readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-					If (readyState.ReadyState <> ReadyState.EnuReadyState.Ready) Then
+					If (readyState.ReadyState <> ReadyState.EnuReadyState.Ok) Then
 						Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
 						Return readyState
 					End If
@@ -591,7 +591,7 @@ Friend Class AU2x6518
 			My.Component.TestComplete.CloseWorkingFile(Me.Resources, 1)
 
 			readyState = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-			If (readyState.ReadyState <> ReadyState.EnuReadyState.Ready) Then
+			If (readyState.ReadyState <> ReadyState.EnuReadyState.Ok) Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
 				Return readyState
 			End If
@@ -601,7 +601,7 @@ Friend Class AU2x6518
 
 			' Suppression des fichiers créés lors de l'exercice pendant la phase d'initialisation
 			readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Paths.TemplateFolder(Resources), Me.Resources)
-			If (readyState.ReadyState <> ReadyState.EnuReadyState.Ready) Then
+			If (readyState.ReadyState <> ReadyState.EnuReadyState.Ok) Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
 				Return readyState
 			End If
@@ -612,7 +612,7 @@ Friend Class AU2x6518
 
 			' Finalisation du testcomplete
 			readyState = My.Component.TestComplete.FinalTasks(Me.Resources, Me.Paths)
-			If (readyState.ReadyState <> ReadyState.EnuReadyState.Ready) Then
+			If (readyState.ReadyState <> ReadyState.EnuReadyState.Ok) Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
 				Return readyState
 			End If

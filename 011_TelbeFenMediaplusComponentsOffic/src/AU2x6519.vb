@@ -25,7 +25,7 @@ Friend Class AU2x6519
     ''' </summary>
     Private shapeStateJALRALOR1 As Tools.Tag.ShapeState
     Private shapeStateJALRALOR2 As Tools.Tag.ShapeState
-    Private presentation As PowerPoint.Presentation = Nothing
+    Private presentation As Microsoft.Office.Interop.PowerPoint.Presentation = Nothing
     ''' <summary>
     ''' Filled by HasNumberAnimationsVisible in PreTest. They record the view the learner had,
     ''' so the Finally blocks can restore it.
@@ -152,7 +152,7 @@ Friend Class AU2x6519
 
             FolderInfos = New Base.Component.FolderInfos
             FolderInfos.SourceFolder = Me.Paths.SourceFilePath
-            FolderInfos.DestinationFolder = Me.Paths.WorkingFilePath(Resources)
+            FolderInfos.DestinationFolder = Me.Paths.WorkingFolder(Resources)
 
             FileInfos = New Base.Component.FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
 
@@ -167,7 +167,7 @@ Friend Class AU2x6519
 
             ' ActiveWindow is maximized only when Open returned a presentation.
             If presentation IsNot Nothing Then
-                My.Component.ApplicationManager.Application.ActiveWindow.WindowState = PowerPoint.PpWindowState.ppWindowMaximized
+                My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Microsoft.Office.Interop.PowerPoint.PpWindowState.ppWindowMaximized
             End If
 
             ' sauvegarder les parametres active du controleur de presentation
@@ -204,7 +204,7 @@ Friend Class AU2x6519
             ' Slide 1 is shown in normal view and its shapes are tagged. PreTest and Test rely
             ' on those tags through TagShapeOk and the "Identite" tag.
             My.Component.InitComplete.CommonTasks(Me.presentation)
-            My.Component.InitComplete.ActiveSlide(PowerPoint.PpViewType.ppViewNormal, 1, True)
+            My.Component.InitComplete.ActiveSlide(Microsoft.Office.Interop.PowerPoint.PpViewType.ppViewNormal, 1, True)
             My.Component.InitComplete.TagShapes(My.Component.ApplicationManager.Application.ActivePresentation, 1, False)
 
             ' Enregistrer automatiquement la présentation pour eviter le bug du focus tout noir
@@ -459,7 +459,7 @@ Friend Class AU2x6519
             enuReturn = My.Component.TestComplete.CommonTasks(Resources)
             If enuReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 If enuReturn.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
-                    enuReturn = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFilePath(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+                    enuReturn = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If enuReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return enuReturn
@@ -481,7 +481,7 @@ Friend Class AU2x6519
 
             My.Component.TestComplete.RestoreParamApplication(userParameters)
 
-            enuReturn = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFilePath(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+            enuReturn = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
             If enuReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return enuReturn
@@ -525,7 +525,7 @@ Friend Class AU2x6519
     ''' Returns True only when the title settings match and both a fly and a wave effect exist
     ''' on the subtitle. On False, the ByRef indices may already be partly set.
     ''' </summary>
-    Private Function CheckAnimObject(presentation As PowerPoint.Presentation,
+    Private Function CheckAnimObject(presentation As Microsoft.Office.Interop.PowerPoint.Presentation,
                                      ByVal iNumTitle As Integer,
                                      ByVal iNumSubtitle As Integer,
                                      ByRef iIndexBrusque As Integer,
@@ -544,11 +544,11 @@ Friend Class AU2x6519
                 ' the check fails before the main sequence is scanned. The entry effect is
                 ' compared as a raw integer.
                 If (CInt(.EntryEffect) <> 3588) Or
-                   (.TextLevelEffect <> PowerPoint.PpTextLevelEffect.ppAnimateByAllLevels) Or
+                   (.TextLevelEffect <> Microsoft.Office.Interop.PowerPoint.PpTextLevelEffect.ppAnimateByAllLevels) Or
                    (.AnimateTextInReverse <> MsoTriState.msoFalse) Or
-                   (.TextUnitEffect <> PowerPoint.PpTextUnitEffect.ppAnimateByParagraph) Or
-                   (.SoundEffect.Type <> PowerPoint.PpSoundEffectType.ppSoundNone) Or
-                   (.AfterEffect <> PowerPoint.PpAfterEffect.ppAfterEffectNothing) Then
+                   (.TextUnitEffect <> Microsoft.Office.Interop.PowerPoint.PpTextUnitEffect.ppAnimateByParagraph) Or
+                   (.SoundEffect.Type <> Microsoft.Office.Interop.PowerPoint.PpSoundEffectType.ppSoundNone) Or
+                   (.AfterEffect <> Microsoft.Office.Interop.PowerPoint.PpAfterEffect.ppAfterEffectNothing) Then
                     Tracehelp.FinTrace(Me.GetType.ToString, "CheckAnimObject", "False")
                     Return False
                 End If
@@ -565,11 +565,11 @@ Friend Class AU2x6519
                 If (presentation.Slides(1).TimeLine.MainSequence(iNumAnim).DisplayName.ToLower().Trim() = Resources.GetStringValue("Var_SubtitleText").ToLower().Trim()) Then
 
                     Select Case presentation.Slides(1).TimeLine.MainSequence(iNumAnim).EffectType
-                        Case PowerPoint.MsoAnimEffect.msoAnimEffectFly
+                        Case Microsoft.Office.Interop.PowerPoint.MsoAnimEffect.msoAnimEffectFly
                             iIndexBrusque = iNumAnim
                             bBrusque = True
 
-                        Case PowerPoint.MsoAnimEffect.msoAnimEffectWave
+                        Case Microsoft.Office.Interop.PowerPoint.MsoAnimEffect.msoAnimEffectWave
                             iIndexWave = iNumAnim
                             bWave = True
 
@@ -608,7 +608,7 @@ Friend Class AU2x6519
     ''' Sets the ByRef flags to False for each required effect that is not on automatic timing.
     ''' It never sets them to True, so the caller must start them at True.
     ''' </summary>
-    Private Sub RecupTimeAnimObject(presentation As PowerPoint.Presentation, ByRef hasAutoTitle As Boolean, ByRef hasAutoBrusque As Boolean, ByRef hasAutoWave As Boolean)
+    Private Sub RecupTimeAnimObject(presentation As Microsoft.Office.Interop.PowerPoint.Presentation, ByRef hasAutoTitle As Boolean, ByRef hasAutoBrusque As Boolean, ByRef hasAutoWave As Boolean)
 
         Tracehelp.DebutTrace(Me.GetType.ToString, "RecupTimeAnimObject")
 
@@ -631,12 +631,12 @@ Friend Class AU2x6519
                     ' Only fly and wave effects on the subtitle are timed here. Any other
                     ' effect type on that shape leaves the flags unchanged.
                     Select Case presentation.Slides(1).TimeLine.MainSequence(i).EffectType
-                        Case PowerPoint.MsoAnimEffect.msoAnimEffectFly
+                        Case Microsoft.Office.Interop.PowerPoint.MsoAnimEffect.msoAnimEffectFly
                             If (presentation.Slides(1).TimeLine.MainSequence(i).Timing.TriggerType <> 2) Then
                                 hasAutoBrusque = False
                             End If
 
-                        Case PowerPoint.MsoAnimEffect.msoAnimEffectWave
+                        Case Microsoft.Office.Interop.PowerPoint.MsoAnimEffect.msoAnimEffectWave
                             If (presentation.Slides(1).TimeLine.MainSequence(i).Timing.TriggerType <> 2) Then
                                 hasAutoWave = False
                             End If

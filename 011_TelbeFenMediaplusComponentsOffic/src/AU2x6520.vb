@@ -175,7 +175,7 @@ Friend Class AU2x6520
 
             folderInfos = New TelbeFen.Mediaplus.Client.Plugin.Base.Component.FolderInfos
             folderInfos.SourceFolder = Paths.SourceFilePath
-            folderInfos.DestinationFolder = Paths.DestinationFolder(Resources)
+            folderInfos.DestinationFolder = Paths.WorkingFolder(Resources)
 
             fileInfos = New TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileInfos(CType(Resources, V1.ResourceManager).GetStringValue("File_SourceName_1"), CType(Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
 
@@ -453,7 +453,7 @@ Friend Class AU2x6520
                 Tracehelp.FinTrace(Me.[GetType]().ToString(), "Test", "Html_Response_A")
 
                 'Renvoi du statut
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
                 'Toutes les diapositives ne doivent pas avoir de transition
             ElseIf (presentation.Slides.Range().SlideShowTransition.EntryEffect = Microsoft.Office.Interop.PowerPoint.PpEntryEffect.ppEffectMixed) Then
@@ -465,7 +465,7 @@ Friend Class AU2x6520
                 Tracehelp.FinTrace(Me.[GetType]().ToString(), "Test", "Html_Response_C")
 
                 'Renvoi du statut
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             ElseIf presentation.Slides.Range().SlideShowTransition.EntryEffect <> 3846 Then
 
@@ -476,7 +476,7 @@ Friend Class AU2x6520
                 Tracehelp.FinTrace(Me.[GetType]().ToString(), "Test", "Html_Response_D")
 
                 'Renvoi du statut
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             ElseIf presentation.Slides.Range().SlideShowTransition.SoundEffect.Type = Microsoft.Office.Interop.PowerPoint.PpSoundEffectType.ppSoundEffectsMixed Then
 
@@ -487,7 +487,7 @@ Friend Class AU2x6520
                 Tracehelp.FinTrace(Me.[GetType]().ToString(), "Test", "Html_Response_F")
 
                 'Renvoi du statut
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
                 'La diapositive doit avoir un son sur la transition
             ElseIf presentation.Slides.Range().SlideShowTransition.SoundEffect.Type <> Microsoft.Office.Interop.PowerPoint.PpSoundEffectType.ppSoundFile Then
@@ -499,7 +499,7 @@ Friend Class AU2x6520
                 Tracehelp.FinTrace(Me.[GetType]().ToString(), "Test", "Html_Response_B")
 
                 'Renvoi du statut
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             Else
 
@@ -521,7 +521,7 @@ Friend Class AU2x6520
                         Tracehelp.FinTrace(Me.[GetType]().ToString(), "Test", "Html_Response_F")
 
                         'Renvoi du statut
-                        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
                     End If
 
@@ -541,7 +541,7 @@ Friend Class AU2x6520
                 Tracehelp.FinTrace(Me.[GetType]().ToString(), "Test", "Html_Response_E")
 
                 'Renvoi du statut
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             End If
 
@@ -587,7 +587,7 @@ Friend Class AU2x6520
         'Trace du résultat et retour du statut
         Tracehelp.FinTrace(Me.[GetType]().ToString(), "Test", "Ok")
 
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -608,7 +608,7 @@ Friend Class AU2x6520
                 ' restored. Other values other than 1 skip the close.
                 If CBool(readyState.ReadyState) = False Then
 
-                    readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.DestinationFolder(Resources), Paths.TemplateFolder(Resources), Resources)
+                    readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
 
                     If readyState.ReadyState <> 1 Then
 
@@ -657,7 +657,7 @@ Friend Class AU2x6520
             ' The destination and template folders are closed only after the application
             ' settings are restored. A failure here returns before
             ' QuitAppForHiddenPresentation and FinalTasks run.
-            readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.DestinationFolder(Resources), Paths.TemplateFolder(Resources), Resources)
+            readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
 
             If readyState.ReadyState <> 1 Then
 

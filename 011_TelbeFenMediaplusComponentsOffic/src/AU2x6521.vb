@@ -44,33 +44,33 @@ Friend Class AU2x6521
 		'Affectation des variables propres au unit d'assignement.
 		Dim prealable As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
 		Try
-			prealable = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.PreInit.isApplicationInstalled( _
+			prealable = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.PreInit.isApplicationInstalled( _
 			Me.Resources)
-			If prealable.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.VrTrue Then
+			If prealable.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), _
 													   "PreInit")
 				Return prealable
 			End If
 
-			prealable = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.PreInit.IsDialogBoxClosed( _
+			prealable = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.PreInit.IsDialogBoxClosed( _
 			Me.Resources)
-			If prealable.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.VrTrue Then
+			If prealable.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), _
 													   "PreInit")
 				Return prealable
 			End If
 
-			TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.PreInit.CommonTasks(Me.Resources.ApplicationProcessName, Me.Resources, Me.Paths, Nothing)
+			TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.PreInit.CommonTasks(Me.Resources.ApplicationProcessName, Me.Resources, Me.Paths, Nothing)
 
 			' The application settings are captured before anything is changed. TestComplete
 			' restores them with RestoreParamApplication on both its normal and its early-exit
 			' paths.
-			userParameters = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.PreInit.SaveParamApplication( _
+			userParameters = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.PreInit.SaveParamApplication( _
 			Me.Resources)
 
-			prealable = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.PreInit.FinalTasks( _
+			prealable = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.PreInit.FinalTasks( _
 			Me.Resources)
-			If prealable.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.VrTrue Then
+			If prealable.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), _
 													   "PreInit")
 				Return prealable
@@ -105,9 +105,9 @@ Friend Class AU2x6521
 		Try
 			Dim prealable As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
 
-			prealable = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.Init.CommonTasks( _
+			prealable = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.Init.CommonTasks( _
 			Me.Resources, Me.Paths)
-			If prealable.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.VrTrue Then
+			If prealable.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), _
 													   "Init")
 				Return prealable
@@ -122,22 +122,22 @@ Friend Class AU2x6521
 			TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileSystem.FileCopy(src, False)
 
 			' Activation Application
-			TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.ApplicationManager.Application.Activate()
+			TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.ApplicationManager.Application.Activate()
 			' The file is opened editable, not untitled, and with a window. The window is
 			' maximized only when Open returned a presentation.
-			presentation = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.ApplicationManager.Application.Presentations.Open(Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Microsoft.Office.Core.MsoTriState.msoFalse, Microsoft.Office.Core.MsoTriState.msoFalse, Microsoft.Office.Core.MsoTriState.msoTrue)
+			presentation = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.ApplicationManager.Application.Presentations.Open(Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Microsoft.Office.Core.MsoTriState.msoFalse, Microsoft.Office.Core.MsoTriState.msoFalse, Microsoft.Office.Core.MsoTriState.msoTrue)
 
 			' Activation Fichier
 			If Not presentation Is Nothing Then
-				TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Microsoft.Office.Interop.PowerPoint.PpWindowState.ppWindowMaximized
+				TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Microsoft.Office.Interop.PowerPoint.PpWindowState.ppWindowMaximized
 			End If
 
 			' Presentation-level settings are saved only once the working file is open.
 			' TestComplete restores them with RestoreParamPresentation.
-			TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.Init.SaveParamPresentation( _
+			TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.Init.SaveParamPresentation( _
 			userParameters)
 
-			TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.Init.FinalTasks( _
+			TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.Init.FinalTasks( _
 			Me.Resources, Me.Paths, userParameters)
 
 		Catch ex As TelbeFen.Common.Exceptions.WindowsApplicationException
@@ -166,18 +166,18 @@ Friend Class AU2x6521
 	Public Overrides Function InitComplete() As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
 		AssignedUnits.Tools.Tracehelp.DebutTrace(Me.GetType().ToString(), "InitComplete")
 		Try
-			TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.InitComplete.CommonTasks( _
+			TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.InitComplete.CommonTasks( _
 			presentation)
 
 			'Active la première diapositive en mode normal
-			TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.InitComplete.ActiveSlide( _
+			TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.InitComplete.ActiveSlide( _
 			Microsoft.Office.Interop.PowerPoint.PpViewType.ppViewNormal, 1, True)
 
-			TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.ApplicationManager.Application.CommandBars.ExecuteMso("FileSave")
+			TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.ApplicationManager.Application.CommandBars.ExecuteMso("FileSave")
 
-			Dim prealable As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.InitComplete.FinalTasks( _
+			Dim prealable As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.InitComplete.FinalTasks( _
 																												Me.Resources, Me.Paths)
-			If prealable.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.VrTrue Then
+			If prealable.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "InitComplete")
 				Return prealable
 			End If
@@ -208,52 +208,52 @@ Friend Class AU2x6521
 
 			Dim prealable As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
 
-			prealable = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.PreTest.CommonTasks( _
+			prealable = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.PreTest.CommonTasks( _
 			Me.Resources)
-			If prealable.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.VrTrue Then
+			If prealable.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
 				Return prealable
 			End If
 
-			TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.ApplicationManager.Activate(False)
+			TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.ApplicationManager.Activate(False)
 
 			'Vérifie que la présentation n'a pas été fermée
-			prealable = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.PreTest.GetPresentation( _
+			prealable = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.PreTest.GetPresentation( _
 			Me.Resources, Me.Paths, presentation, Me.Resources.GetStringValue("File_DestinationName_1"))
-			If prealable.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.VrTrue Then
+			If prealable.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
 				Return prealable
 			End If
 			'Change le mode animation pour avoir tout sous les yeux
-			bResult = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.PreTest.HasNumberAnimationsVisible( _
+			bResult = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.PreTest.HasNumberAnimationsVisible( _
 			Me.Resources, Me.presentation, tabAnimation, isAnimationPaneVisible, isTabAnimationSelected)
 			If bResult Then
 				isInitialViewModified = True
 			End If
 
-			prealable = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.PreTest.IsPresentationActive( _
+			prealable = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.PreTest.IsPresentationActive( _
 			Me.Resources, Me.presentation)
-			If prealable.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.VrTrue Then
+			If prealable.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
 				Return prealable
 			End If
 
-			prealable = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.PreTest.TagOk(Me.Resources, _
+			prealable = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.PreTest.TagOk(Me.Resources, _
 																   presentation)
-			If prealable.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.VrTrue Then
+			If prealable.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
 				Return prealable
 			End If
 
-			prealable = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.PreTest.SlidesOk(Me.Resources, _
+			prealable = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.PreTest.SlidesOk(Me.Resources, _
 																   Me.presentation, 8)
-			If prealable.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.VrTrue Then
+			If prealable.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
 				Return prealable
 			End If
 
-			prealable = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.PreTest.FinalTasks(Me.Resources)
-			If prealable.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.VrTrue Then
+			prealable = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.PreTest.FinalTasks(Me.Resources)
+			If prealable.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
 				Return prealable
 			End If
@@ -282,7 +282,7 @@ Friend Class AU2x6521
 				If isTabAnimationSelected Then
 					CType(tabAnimation.GetCurrentPattern(System.Windows.Automation.SelectionItemPattern.Pattern), System.Windows.Automation.SelectionItemPattern).Select()
 				End If
-				TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.ApplicationManager.Application.CommandBars("Custom Animation").Visible = isAnimationPaneVisible
+				TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.ApplicationManager.Application.CommandBars("Custom Animation").Visible = isAnimationPaneVisible
 			End If
 
 		End Try
@@ -314,7 +314,7 @@ Friend Class AU2x6521
 				result.Score = 0
 				result.Message = Me.Resources.GetStringValue("Html_Response_A")
 				AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_A")
-				Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.VrTrue)
+				Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 			End If
 
 			' A show limited to a range or a custom show gets the same message as a hidden slide.
@@ -323,7 +323,7 @@ Friend Class AU2x6521
 				result.Score = 0
 				result.Message = Me.Resources.GetStringValue("Html_Response_D")
 				AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_D")
-				Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.VrTrue)
+				Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 			End If
 
 			' Stops at the first slide that is hidden or does not advance on time. A wrong
@@ -352,24 +352,24 @@ Friend Class AU2x6521
 				result.Score = 0
 				result.Message = Me.Resources.GetStringValue("Html_Response_D")
 				AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_D")
-				Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.VrTrue)
+				Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 			ElseIf isOnClick Then
 				result.Score = 0
 				result.Message = Me.Resources.GetStringValue("Html_Response_B")
 				AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
-				Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.VrTrue)
+				Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 			ElseIf Not isDurationInCorrect Then
 				result.Score = 0
 				result.Message = Me.Resources.GetStringValue("Html_Response_C")
 				AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_C")
-				Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.VrTrue)
+				Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
 			Else
 				If Not CheckTransition(presentation) Then
 					result.Score = 0
 					result.Message = Me.Resources.GetStringValue("Html_Response_E")
 					AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_E")
-					Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.VrTrue)
+					Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 				End If
 
 				' Score 100 only when the show settings, every slide's timing and every slide's
@@ -395,7 +395,7 @@ Friend Class AU2x6521
 				If isTabAnimationSelected Then
 					CType(tabAnimation.GetCurrentPattern(System.Windows.Automation.SelectionItemPattern.Pattern), System.Windows.Automation.SelectionItemPattern).Select()
 				End If
-				TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.ApplicationManager.Application.CommandBars("Custom Animation").Visible = isAnimationPaneVisible
+				TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.ApplicationManager.Application.CommandBars("Custom Animation").Visible = isAnimationPaneVisible
 			End If
 
 		End Try
@@ -404,7 +404,7 @@ Friend Class AU2x6521
 											   "Test", "Ok")
 		' Test reports VrTrue whether the exercise passed or failed. The outcome is carried only
 		' by result.Score and result.Message.
-		Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.VrTrue)
+		Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 	End Function
 
 	Public Overrides Function TestComplete() As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
@@ -414,25 +414,25 @@ Friend Class AU2x6521
 		Try
 			Dim prealable As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
 			'Phase commune
-			prealable = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.TestComplete.CommonTasks( _
+			prealable = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.TestComplete.CommonTasks( _
 			Me.Resources)
 			' Any non-VrTrue state restores the application settings and returns that state. Only
 			' VrFalse also closes the files in the working and template folders first. The
 			' presentation settings are not restored on this path.
-			If prealable.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.VrTrue Then
-				If prealable.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.VrFalse Then
+			If prealable.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+				If prealable.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
 
 					' Récupération de la collection de fichiers
-					Dim closeResult As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.TestComplete.CloseAllFilesInJalralorFolders( _
+					Dim closeResult As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.TestComplete.CloseAllFilesInJalralorFolders( _
 					Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-					If closeResult.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.VrTrue Then
+					If closeResult.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 						AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), _
 															   "TestComplete")
 						Return closeResult
 					End If
 				End If
 
-				TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.TestComplete.RestoreParamApplication( _
+				TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.TestComplete.RestoreParamApplication( _
 				userParameters)
 				AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), _
 													   "TestComplete")
@@ -441,35 +441,35 @@ Friend Class AU2x6521
 
 			' The presentation settings are restored while the working file is still open. The
 			' file is closed only afterwards.
-			TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.TestComplete.RestoreParamPresentation( _
+			TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.TestComplete.RestoreParamPresentation( _
 			userParameters)
 
-			TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.TestComplete.CloseWorkingFile( _
+			TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.TestComplete.CloseWorkingFile( _
 			Me.Resources, 1)
 
-			prealable = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.TestComplete.CloseOtherFiles( _
+			prealable = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.TestComplete.CloseOtherFiles( _
 			Me.Resources)
-			If prealable.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.VrTrue Then
+			If prealable.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
 				Return prealable
 			End If
 
-			TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.TestComplete.RestoreParamApplication( _
+			TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.TestComplete.RestoreParamApplication( _
 			userParameters)
 
 			' Récupération de la collection de fichiers
-			prealable = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.TestComplete.CloseAllFilesInJalralorFolders( _
+			prealable = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.TestComplete.CloseAllFilesInJalralorFolders( _
 			Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-			If prealable.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.VrTrue Then
+			If prealable.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
 				Return prealable
 			End If
 
 			' Runs after the working and other files are closed and the settings restored.
-			TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.TestComplete.QuitAppForHiddenPresentation()
-			prealable = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.TestComplete.FinalTasks( _
+			TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.TestComplete.QuitAppForHiddenPresentation()
+			prealable = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.TestComplete.FinalTasks( _
 			Me.Resources, Me.Paths)
-			If prealable.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.VrTrue Then
+			If prealable.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
 				Return prealable
 			End If

@@ -139,7 +139,7 @@ Friend Class AU2x6523
             dossierCop = New FolderInfos
 
             dossierCop.SourceFolder = Paths.SourceFilePath
-            dossierCop.DestinationFolder = Paths.WorkingFolderPath(Resources)
+            dossierCop.DestinationFolder = Paths.WorkingFolder(Resources)
 
             fichierSordest = New FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
 
@@ -420,9 +420,9 @@ Friend Class AU2x6523
                 ' folders. Any other non-Ok state skips that step. In both cases, only the
                 ' application settings are restored before returning, and the presentation
                 ' settings are not.
-                If returnValue.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Failed Then
+                If returnValue.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
 
-                    Dim closeValue As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolderPath(Resources), Paths.TemplateFolder(Resources), Resources)
+                    Dim closeValue As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
 
                     If Not closeValue.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
@@ -451,7 +451,7 @@ Friend Class AU2x6523
 
             My.Component.TestComplete.RestoreParamApplication(userParameters)
 
-            returnValue = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolderPath(Resources), Paths.TemplateFolder(Resources), Resources)
+            returnValue = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
             If Not returnValue.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return returnValue

@@ -61,13 +61,13 @@ Friend Class AU2x6524
             Dim etatReadyState As enuReadyState
             'Vérification si l'application est installée
             etatReadyState = My.Component.PreInit.isApplicationInstalled(Resources)
-            If Not etatReadyState.ReadyState = enuReadyState.EnuReadyState.Ready Then
+            If Not etatReadyState.ReadyState = enuReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return etatReadyState
             End If
             'Vérification si la fenêtre modale est différente de Nothing
             etatReadyState = My.Component.PreInit.IsDialogBoxClosed(Resources)
-            If Not etatReadyState.ReadyState = enuReadyState.EnuReadyState.Ready Then
+            If Not etatReadyState.ReadyState = enuReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return etatReadyState
             End If
@@ -77,7 +77,7 @@ Friend Class AU2x6524
             userParameters = My.Component.PreInit.SaveParamApplication(Resources)
             'Tâches finales
             etatReadyState = My.Component.PreInit.FinalTasks(Resources)
-            If Not etatReadyState.ReadyState = enuReadyState.EnuReadyState.Ready Then
+            If Not etatReadyState.ReadyState = enuReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return etatReadyState
             End If
@@ -112,7 +112,7 @@ Friend Class AU2x6524
             'Tâches communes
             Dim etatReadyState As enuReadyState
             etatReadyState = My.Component.Init.CommonTasks(Resources, Paths)
-            If Not etatReadyState.ReadyState = enuReadyState.EnuReadyState.Ready Then
+            If Not etatReadyState.ReadyState = enuReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Init")
                 Return etatReadyState
             End If
@@ -182,7 +182,7 @@ Friend Class AU2x6524
 
             Dim etatReadyState As enuReadyState
             etatReadyState = My.Component.InitComplete.FinalTasks(Resources, Paths)
-            If Not etatReadyState.ReadyState = enuReadyState.EnuReadyState.Ready Then
+            If Not etatReadyState.ReadyState = enuReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return etatReadyState
             End If
@@ -215,7 +215,7 @@ Friend Class AU2x6524
             Dim etatReadyState As enuReadyState
             'Tâches communes
             etatReadyState = My.Component.PreTest.CommonTasks(Resources)
-            If Not etatReadyState.ReadyState = enuReadyState.EnuReadyState.Ready Then
+            If Not etatReadyState.ReadyState = enuReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return etatReadyState
             End If
@@ -225,7 +225,7 @@ Friend Class AU2x6524
             ' Activate(False) comes first so that GetPresentation runs against the application.
             ' Its state decides whether the checks below run.
             etatReadyState = My.Component.PreTest.GetPresentation(Resources, Paths, presentation, Resources.GetStringValue("File_DestinationName_1"))
-            If Not etatReadyState.ReadyState = enuReadyState.EnuReadyState.Ready Then
+            If Not etatReadyState.ReadyState = enuReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return etatReadyState
             End If
@@ -238,26 +238,26 @@ Friend Class AU2x6524
 
             'Test présentation active
             etatReadyState = My.Component.PreTest.IsPresentationActive(Resources, presentation)
-            If Not etatReadyState.ReadyState = enuReadyState.EnuReadyState.Ready Then
+            If Not etatReadyState.ReadyState = enuReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return etatReadyState
             End If
 
             etatReadyState = My.Component.PreTest.TagOk(Resources, presentation)
-            If Not etatReadyState.ReadyState = enuReadyState.EnuReadyState.Ready Then
+            If Not etatReadyState.ReadyState = enuReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return etatReadyState
             End If
 
             etatReadyState = My.Component.PreTest.SlidesOk(Resources, presentation, 8)
-            If Not etatReadyState.ReadyState = enuReadyState.EnuReadyState.Ready Then
+            If Not etatReadyState.ReadyState = enuReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return etatReadyState
             End If
 
             'Tâches finales
             etatReadyState = My.Component.PreTest.FinalTasks(Resources)
-            If Not etatReadyState.ReadyState = enuReadyState.EnuReadyState.Ready Then
+            If Not etatReadyState.ReadyState = enuReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return etatReadyState
             End If
@@ -326,7 +326,7 @@ Friend Class AU2x6524
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_C")
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_C")
-                Return New enuReadyState(enuReadyState.EnuReadyState.Ready)
+                Return New enuReadyState(enuReadyState.EnuReadyState.Ok)
             End If
 
             ' Reached only when the colour differs from POINTER_COLOR or could not be read.
@@ -354,7 +354,7 @@ Friend Class AU2x6524
             End If
         End Try
         Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
-        Return New enuReadyState(enuReadyState.EnuReadyState.Ready)
+        Return New enuReadyState(enuReadyState.EnuReadyState.Ok)
     End Function
 #End Region
 
@@ -374,10 +374,10 @@ Friend Class AU2x6524
             ' presentation parameters. A Warning first closes every file in the working and
             ' template folders. If that close is not Ready, its state is returned and no
             ' parameters are restored.
-            If Not etatReadyState.ReadyState = enuReadyState.EnuReadyState.Ready Then
-                If etatReadyState.ReadyState = enuReadyState.EnuReadyState.Warning Then
+            If Not etatReadyState.ReadyState = enuReadyState.EnuReadyState.Ok Then
+                If etatReadyState.ReadyState = enuReadyState.EnuReadyState.Ko Then
                     Dim stateRS As enuReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If Not stateRS.ReadyState = enuReadyState.EnuReadyState.Ready Then
+                    If Not stateRS.ReadyState = enuReadyState.EnuReadyState.Ok Then
                         Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return stateRS
                     End If
@@ -395,7 +395,7 @@ Friend Class AU2x6524
             My.Component.TestComplete.CloseWorkingFile(Resources, 1)
 
             etatReadyState = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If Not etatReadyState.ReadyState = enuReadyState.EnuReadyState.Ready Then
+            If Not etatReadyState.ReadyState = enuReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return etatReadyState
             End If
@@ -405,7 +405,7 @@ Friend Class AU2x6524
             ' Application parameters are already restored here, so a non-Ready close still leaves
             ' the user's settings back in place.
             etatReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-            If Not etatReadyState.ReadyState = enuReadyState.EnuReadyState.Ready Then
+            If Not etatReadyState.ReadyState = enuReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return etatReadyState
             End If
@@ -414,7 +414,7 @@ Friend Class AU2x6524
             My.Component.TestComplete.QuitAppForHiddenPresentation()
 
             etatReadyState = My.Component.TestComplete.FinalTasks(Resources, Paths)
-            If Not etatReadyState.ReadyState = enuReadyState.EnuReadyState.Ready Then
+            If Not etatReadyState.ReadyState = enuReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return etatReadyState
             End If

@@ -82,12 +82,12 @@ Friend Class AU2x6601
            Try
                Dim oReadyState As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
                oReadyState = My.Component.PreInit.isApplicationInstalled(Me.Resources)
-               If oReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+               If oReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                    Return oReadyState
                End If
                oReadyState = My.Component.PreInit.IsDialogBoxClosed(Me.Resources)
-               If oReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+               If oReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                    Return oReadyState
                End If
@@ -98,7 +98,7 @@ Friend Class AU2x6601
                userParameters = My.Component.PreInit.SaveParamApplication(Resources)
                'Final tasks
                oReadyState = My.Component.PreInit.FinalTasks(Me.Resources)
-               If oReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+               If oReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                    Return oReadyState
                End If
@@ -136,7 +136,7 @@ Friend Class AU2x6601
                ' When the common tasks are not Ready, nothing is copied or opened and Init
                ' returns that state.
                Dim oReadyState As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.Init.CommonTasks(Me.Resources, Me.Paths)
-               If oReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+               If oReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Init")
                    Return oReadyState
                End If
@@ -217,7 +217,7 @@ Friend Class AU2x6601
                End If
 
                Dim oReadyState As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.InitComplete.FinalTasks(Me.Resources, Me.Paths)
-               If oReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+               If oReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    Tools.Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
                    Return oReadyState
                End If
@@ -246,13 +246,13 @@ Friend Class AU2x6601
            Tools.Tracehelp.DebutTrace(Me.GetType.ToString, "PreTest")
            Try
                Dim oReadyState As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks(Me.Resources)
-               If oReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+               If oReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                    Return (oReadyState)
                End If
                My.Component.ApplicationManager.Activate(False)
                oReadyState = My.Component.PreTest.FinalTasks(Me.Resources)
-               If oReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+               If oReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                    Return (oReadyState)
                End If
@@ -305,12 +305,12 @@ Friend Class AU2x6601
                        result.Score = 0
                        result.Message = Me.Resources.GetStringValue("Html_Response_B")
                        Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                       Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                       Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                    Else
                        result.Score = 0
                        result.Message = Me.Resources.GetStringValue("Html_Response_A")
                        Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                       Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                       Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                    End If
                End If
 
@@ -338,7 +338,7 @@ Friend Class AU2x6601
                    result.Score = 0
                    result.Message = Me.Resources.GetStringValue("Html_Response_C")
                    Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                   Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                   Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                End If
                ' Exactly one slide is required. Html_Response_D gets "#1" replaced by the actual
                ' count, so a template with 3 slides shows 3.
@@ -346,14 +346,14 @@ Friend Class AU2x6601
                    result.Score = 0
                    result.Message = Me.Resources.GetStringValue("Html_Response_D").Replace("#1", workingPresentation.Slides.Count.ToString)
                    Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
-                   Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                   Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                End If
                ' Checked only after the count test, so Slides(1) always exists here.
                If oTag.CheckTag(workingPresentation.Slides(1), "JALRALOR1") = False Then
                    result.Score = 0
                    result.Message = Me.Resources.GetStringValue("Html_Response_D")
                    Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
-                   Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                   Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                End If
                ' Reached only when every check passed, so scores are all-or-nothing: 0 or 100.
                result.Score = 100
@@ -376,7 +376,7 @@ Friend Class AU2x6601
                workingPresentation = Nothing
            End Try
            Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-           Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+           Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
        End Function
 
        ''' <summary>
@@ -389,14 +389,14 @@ Friend Class AU2x6601
            Try
 
                Dim oReadyState As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Me.Resources)
-               If oReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+               If oReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                    ''===PLAN B=====
                    If oReadyState.ReadyState = False Then
                        ' If this folder cleanup is not Ready, its state is returned and
                        ' application settings are not restored.
                        Dim oReadyState2 As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-                       If oReadyState2.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                       If oReadyState2.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                            Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                            Return oReadyState2
                        End If
@@ -421,7 +421,7 @@ Friend Class AU2x6601
                oReadyState = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
                ' Returning here skips RestoreParamApplication and the folder cleanup, so
                ' application settings stay as the exercise left them.
-               If oReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+               If oReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                    Return oReadyState
                End If
@@ -433,7 +433,7 @@ Friend Class AU2x6601
                oReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                ' This cleanup of all files in the working and template folders runs after
                ' application settings are restored, so its failure does not stop the restore.
-               If oReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+               If oReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                    Return oReadyState
                End If
@@ -445,7 +445,7 @@ Friend Class AU2x6601
                My.Component.TestComplete.QuitAppForHiddenPresentation()
 
                oReadyState = My.Component.TestComplete.FinalTasks(Me.Resources, Me.Paths)
-               If oReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+               If oReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                    Return oReadyState
                End If

@@ -135,7 +135,7 @@ Friend Class AU2x6604
             ' Copier fichiers
             foldersInfos = New Plugin.Base.Component.FolderInfos
             foldersInfos.SourceFolder = Paths.SourceFilePath
-            foldersInfos.DestinationFolder = Paths.Working(Me.Resources)
+            foldersInfos.DestinationFolder = Paths.WorkingFolder(Me.Resources)
             fileInfo = New Plugin.Base.Component.FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
             foldersInfos.FileInfosList.Add(fileInfo)
             ' The source file is copied to the working folder under File_DestinationName_1,
@@ -311,13 +311,13 @@ Friend Class AU2x6604
             If readyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 'Si c'est une erreur sur les paramètres d'application, on essaie de fermer les fichiers d'JALRALOR
-                If readyState.ReadyState = Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ErrorParamApp Then
+                If readyState.ReadyState = Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     ' An ErrorParamApp state first tries to close the files in the working and
                     ' template folders. If that also fails, its state is returned and
                     ' application settings are not restored. Otherwise settings are restored
                     ' and the original error state is still returned.
                     Dim CloseFile As Plugin.Base.AssignedUnit.ReadyState
-                    CloseFile = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.Working(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+                    CloseFile = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
 
                     If CloseFile.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
@@ -349,7 +349,7 @@ Friend Class AU2x6604
             My.Component.TestComplete.RestoreParamApplication(userParameters)
 
             ' FERMER TOUTES LES WINDOWS OUVERTES DANS LES  DOSSIER JALRALOR
-            readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.Working(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+            readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
             If readyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return readyState

@@ -48,7 +48,7 @@ Friend Class AU2x6606
     ''' <summary>
     ''' Set in Init and cleared in the Finally of TestComplete.
     ''' </summary>
-    Private presentation As PowerPoint.Presentation
+    Private presentation As Microsoft.Office.Interop.PowerPoint.Presentation
 
 #End Region
 
@@ -94,14 +94,14 @@ Friend Class AU2x6606
             Dim retour As Base.AssignedUnit.ReadyState = My.Component.PreInit.isApplicationInstalled(Me.Resources)
             ' Each check returns its own non-ready state at once, so later checks run only after
             ' the earlier ones pass. An open dialog box is detected before any document is closed.
-            If retour.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If retour.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return retour
             End If
 
             'Vérification de la non présence d'une boite de dialogue
             retour = My.Component.PreInit.IsDialogBoxClosed(Me.Resources)
-            If retour.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If retour.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return retour
             End If
@@ -114,7 +114,7 @@ Friend Class AU2x6606
 
             'Final pre-initialization tasks
             retour = My.Component.PreInit.FinalTasks(Me.Resources)
-            If retour.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If retour.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return retour
             End If
@@ -150,7 +150,7 @@ Friend Class AU2x6606
             'Create an application instance
             Dim retour As Base.AssignedUnit.ReadyState = My.Component.Init.CommonTasks(Me.Resources, Me.Paths)
             ' The later file copy and open run only when the application instance is ready.
-            If retour.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If retour.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Init")
                 Return retour
             End If
@@ -180,7 +180,7 @@ Friend Class AU2x6606
             ' Maximizing is skipped when the open returns Nothing. The steps after it still run.
             If (presentation IsNot Nothing) Then
                 'Maximize the PowerPoint window.
-                My.Component.ApplicationManager.Application.ActiveWindow.WindowState = PowerPoint.PpWindowState.ppWindowMaximized
+                My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Microsoft.Office.Interop.PowerPoint.PpWindowState.ppWindowMaximized
             End If
 
             'Save the user parameters
@@ -229,7 +229,7 @@ Friend Class AU2x6606
 
 
             Dim retour As Base.AssignedUnit.ReadyState = My.Component.InitComplete.FinalTasks(Me.Resources, Me.Paths)
-            If retour.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If retour.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return retour
             End If
@@ -260,7 +260,7 @@ Friend Class AU2x6606
 
             'Common pre-test tasks
             Dim retour As Base.AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks(Me.Resources)
-            If retour.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If retour.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return retour
             End If
@@ -270,35 +270,35 @@ Friend Class AU2x6606
 
             'Contrôle du document actif
             retour = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, Me.presentation, Me.Resources.GetStringValue("File_DestinationName_1"))
-            If retour.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If retour.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return retour
             End If
 
             'Verifying that the presentation is active
             retour = My.Component.PreTest.IsPresentationActive(Me.Resources, Me.presentation)
-            If retour.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If retour.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return retour
             End If
 
             'Verifying that the file has not been modified by the student
             retour = My.Component.PreTest.TagOk(Me.Resources, Me.presentation)
-            If (retour.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (retour.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return retour
             End If
 
             'Verifying that the presentation has at least 4 slides
             retour = My.Component.PreTest.SlidesOk(Me.Resources, Me.presentation, 4)
-            If retour.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If retour.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return retour
             End If
 
             'Final tasks 
             retour = My.Component.PreTest.FinalTasks(Me.Resources)
-            If retour.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If retour.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return retour
             End If
@@ -338,7 +338,7 @@ Friend Class AU2x6606
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_A")
                 ' A wrong answer still returns Ready. Only the score and message carry the
                 ' failure, so the assessment flow goes on to TestComplete.
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             result.Score = 100
             result.Message = Me.Resources.HtmlWellDone
@@ -352,7 +352,7 @@ Friend Class AU2x6606
             Throw wErr
         End Try
         Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
-        Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
 #End Region
@@ -364,13 +364,13 @@ Friend Class AU2x6606
         Try
 
             Dim retour As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Me.Resources)
-            If retour.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If retour.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On the NotSignificant path the files are closed here. The presentation
                 ' parameters are not restored on any path that leaves through this block.
-                If retour.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.NotSignificant Then
+                If retour.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     'close opened document
                     Dim retourClose As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-                    If (retourClose.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+                    If (retourClose.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                         Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return retourClose
                     End If
@@ -391,7 +391,7 @@ Friend Class AU2x6606
             'Close all other presentations
             retour = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
             ' An early return here skips RestoreParamApplication and the later closing steps.
-            If retour.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If retour.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return retour
             End If
@@ -401,7 +401,7 @@ Friend Class AU2x6606
 
             'Close all document in JALRALOR folder and in non saved document
             retour = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)
-            If retour.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If retour.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return retour
             End If
@@ -411,7 +411,7 @@ Friend Class AU2x6606
 
             'Manages ComActivate property to allow application to quit properly
             retour = My.Component.TestComplete.FinalTasks(Me.Resources, Me.Paths)
-            If retour.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If retour.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return retour
             End If
@@ -440,7 +440,7 @@ Friend Class AU2x6606
     ''' <param name="pioPresentation"></param>
     ''' <returns>The content of the specified presentation property or String.Empty if an error occurs.</returns>
     ''' <remarks></remarks>
-    Private Function GetPropertyContentState(pioPresentation As PowerPoint.Presentation) As String
+    Private Function GetPropertyContentState(pioPresentation As Microsoft.Office.Interop.PowerPoint.Presentation) As String
         Tools.Tracehelp.DebutTrace(Me.GetType().ToString(), "GetPropertyContentState")
         Dim oProperties As Object
         Dim oProperty As Object

@@ -53,28 +53,28 @@ Friend Class AU2x6607
             '---------------------------------------------------------------------------
 
 
-            readyState = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.PreInit.isApplicationInstalled(Resources)
+            readyState = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.PreInit.isApplicationInstalled(Resources)
             ' Each check returns its own non-IsOk state at once. MyBase.PreInit is called only
             ' when all of them pass.
-            If readyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.IsOk Then
+            If readyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return readyState
             End If
 
 
-            readyState = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.PreInit.IsDialogBoxClosed(Resources)
-            If readyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.IsOk Then
+            readyState = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.PreInit.IsDialogBoxClosed(Resources)
+            If readyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return readyState
             End If
 
-            TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.PreInit.CommonTasks(Resources.ApplicationProcessName, Resources, Paths, Nothing)
+            TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.PreInit.CommonTasks(Resources.ApplicationProcessName, Resources, Paths, Nothing)
             ' userParameters holds the application settings that TestComplete restores. It is
             ' set only here, so TestComplete relies on PreInit having reached this line.
-            userParameters = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.PreInit.SaveParamApplication(Resources)
+            userParameters = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.PreInit.SaveParamApplication(Resources)
 
-            readyState = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.PreInit.FinalTasks(Resources)
-            If readyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.IsOk Then
+            readyState = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.PreInit.FinalTasks(Resources)
+            If readyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return readyState
             End If
@@ -107,8 +107,8 @@ Friend Class AU2x6607
         Dim DossierInfos As TelbeFen.Mediaplus.Client.Plugin.Base.Component.FolderInfos
         Try
 
-            Dim readyState As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.Init.CommonTasks(Resources, Paths)
-            If readyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.IsOk Then
+            Dim readyState As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.Init.CommonTasks(Resources, Paths)
+            If readyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Init")
                 Return readyState
             End If
@@ -124,22 +124,22 @@ Friend Class AU2x6607
 
             '2)Ouverture du fichier présentation
 
-            TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.ApplicationManager.Application.Activate()
+            TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.ApplicationManager.Application.Activate()
             ' The Open arguments are ReadOnly false, Untitled false and WithWindow true. The
             ' copy opens editable under its own file name in a window, which the maximize
             ' below acts on. The file name comes from File_DestinationName_1, the same key
             ' used for the copy above.
-            presentation = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.ApplicationManager.Application.Presentations.Open(Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Microsoft.Office.Core.MsoTriState.msoFalse, Microsoft.Office.Core.MsoTriState.msoFalse, Microsoft.Office.Core.MsoTriState.msoTrue)
+            presentation = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.ApplicationManager.Application.Presentations.Open(Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Microsoft.Office.Core.MsoTriState.msoFalse, Microsoft.Office.Core.MsoTriState.msoFalse, Microsoft.Office.Core.MsoTriState.msoTrue)
             ' The window is maximized only when Open returned a presentation.
             If Not presentation Is Nothing Then
-                TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Microsoft.Office.Interop.PowerPoint.PpWindowState.ppWindowMaximized
+                TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Microsoft.Office.Interop.PowerPoint.PpWindowState.ppWindowMaximized
             End If
 
 
             ' Presentation settings are saved once the working file is open. TestComplete puts
             ' them back through RestoreParamPresentation.
-            TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.Init.SaveParamPresentation(userParameters)
-            TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.Init.FinalTasks(Resources, Paths, userParameters)
+            TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.Init.SaveParamPresentation(userParameters)
+            TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.Init.FinalTasks(Resources, Paths, userParameters)
         Catch ex As TelbeFen.Common.Exceptions.WindowsApplicationException
             TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Init")
             Throw
@@ -166,30 +166,30 @@ Friend Class AU2x6607
         Dim readyState As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
         Try
 
-            TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.InitComplete.CommonTasks(presentation)
+            TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.InitComplete.CommonTasks(presentation)
 
 
             ' The Comments command bar is hidden only when it is currently visible.
-            If TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.ApplicationManager.Application.CommandBars("Comments").Visible = True Then
-                TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.ApplicationManager.Application.CommandBars("Comments").Visible = False
+            If TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.ApplicationManager.Application.CommandBars("Comments").Visible = True Then
+                TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.ApplicationManager.Application.CommandBars("Comments").Visible = False
             End If
 
             ' Slide 4 is shown in normal view. The number must match the slide graded in Test.
-            TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.InitComplete.ActiveSlide(Microsoft.Office.Interop.PowerPoint.PpViewType.ppViewNormal, 4, True)
+            TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.InitComplete.ActiveSlide(Microsoft.Office.Interop.PowerPoint.PpViewType.ppViewNormal, 4, True)
 
             ' Test later scores 0 for any shape on slide 4 whose "Identite" tag is empty or
             ' absent, so this runs before the learner works on the file. The slide number 4
             ' here must match the one passed to PreTest.SlidesOk and the one read in Test.
-            TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.InitComplete.TagShapes(TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.ApplicationManager.Application.ActivePresentation, 4, False)
+            TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.InitComplete.TagShapes(TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.ApplicationManager.Application.ActivePresentation, 4, False)
 
 
             ' The save comes after the tagging, so the working file on disk already holds the
             ' state set above.
-            TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.ApplicationManager.Application.CommandBars.ExecuteMso("FileSave")
+            TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.ApplicationManager.Application.CommandBars.ExecuteMso("FileSave")
 
 
-            readyState = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.InitComplete.FinalTasks(Resources, Paths)
-            If readyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.IsOk Then
+            readyState = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.InitComplete.FinalTasks(Resources, Paths)
+            If readyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return readyState
             End If
@@ -215,38 +215,38 @@ Friend Class AU2x6607
         TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.Tools.Tracehelp.DebutTrace(Me.GetType().ToString(), "PreTest")
         Dim readyState As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
         Try
-            readyState = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.PreTest.CommonTasks(Resources)
-            If readyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.IsOk Then
+            readyState = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.PreTest.CommonTasks(Resources)
+            If readyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return readyState
             End If
 
 
             '   vérification du focus (pour fermer une boite de dialogue ouverte par l'utilisateur sur l'application.
-            TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.ApplicationManager.Activate(False)
+            TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.ApplicationManager.Activate(False)
 
             '------------------------------------------
             'Etapes spécifiques à l'outil
             '------------------------------------------
 
             'Etape : Recupérer les informations liées au fichier présentation
-            readyState = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.PreTest.GetPresentation(Resources, Paths, presentation, Resources.GetStringValue("File_DestinationName_1"))
-            If readyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.IsOk Then
+            readyState = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.PreTest.GetPresentation(Resources, Paths, presentation, Resources.GetStringValue("File_DestinationName_1"))
+            If readyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return readyState
             End If
 
 
             'Etape : Vérifier si le fichier est le fichier actif
-            readyState = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.PreTest.IsPresentationActive(Resources, presentation)
-            If readyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.IsOk Then
+            readyState = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.PreTest.IsPresentationActive(Resources, presentation)
+            If readyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return readyState
             End If
 
             'Si un "TAG" est présent dans le "Master" (l'utilisateur a supprimé les commentaires directs sur la présentation) alors on dépose un tag "Accepté"
-            readyState = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.PreTest.TagOk(Resources, presentation)
-            If readyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.IsOk Then
+            readyState = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.PreTest.TagOk(Resources, presentation)
+            If readyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return readyState
             End If
@@ -254,14 +254,14 @@ Friend Class AU2x6607
             ' SlidesOk receives the same slide number 4 that Test reads. The checks run in
             ' order, and the first non-IsOk state is returned without running later ones or
             ' MyBase.PreTest.
-            readyState = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.PreTest.SlidesOk(Resources, presentation, 4)
-            If readyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.IsOk Then
+            readyState = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.PreTest.SlidesOk(Resources, presentation, 4)
+            If readyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return readyState
             End If
 
-            readyState = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.PreTest.FinalTasks(Resources)
-            If readyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.IsOk Then
+            readyState = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.PreTest.FinalTasks(Resources)
+            If readyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return readyState
             End If
@@ -337,7 +337,7 @@ Friend Class AU2x6607
                 ' The third FinTrace argument records which message key ended the test. Each
                 ' scoring branch passes its own key.
                 TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
-                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.IsOk)
+                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             '2°) Système d'alerte de la reformulation n°2 :
@@ -350,7 +350,7 @@ Friend Class AU2x6607
                     result.Score = 0
                     result.Message = Resources.GetStringValue("Html_Response_A")
                     TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_A")
-                    Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.IsOk)
+                    Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
             End If
 
@@ -361,7 +361,7 @@ Friend Class AU2x6607
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_C")
                 TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_C")
-                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.IsOk)
+                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             '4°) Système d'alerte du Commentaire n°2 :
@@ -369,7 +369,7 @@ Friend Class AU2x6607
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_D")
                 TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_D")
-                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.IsOk)
+                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             '5°) Système d'alerte du Commentaire n°3 :
@@ -379,7 +379,7 @@ Friend Class AU2x6607
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_E")
                 TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_E")
-                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.IsOk)
+                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' This is reached only when every rule above passed. The rules are tried in order,
@@ -402,7 +402,7 @@ Friend Class AU2x6607
             tag = Nothing
         End Try
         TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
-        Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.IsOk)
+        Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 #End Region
 
@@ -411,22 +411,22 @@ Friend Class AU2x6607
         TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.Tools.Tracehelp.DebutTrace(Me.GetType().ToString(), "TestComplete")
         Dim readyState As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
         Try
-            readyState = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.TestComplete.CommonTasks(Resources)
-            If readyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.IsOk Then
-                If readyState.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.EndWithFailure Then
+            readyState = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.TestComplete.CommonTasks(Resources)
+            If readyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If readyState.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     ' When CommonTasks ends with failure, all files in the folders from
                     ' Paths(Resources) and Paths.TemplateFolder(Resources) are closed first.
                     ' If that close fails, its state is returned and the application settings
                     ' are not restored.
-                    Dim readyState2 As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If readyState2.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.IsOk Then
+                    Dim readyState2 As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
+                    If readyState2.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return readyState2
                     End If
                 End If
                 ' For any other non-IsOk state, the application settings saved in PreInit are
                 ' still restored before returning, without closing the working file.
-                TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.TestComplete.RestoreParamApplication(userParameters)
+                TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.TestComplete.RestoreParamApplication(userParameters)
                 TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return readyState
             End If
@@ -435,26 +435,26 @@ Friend Class AU2x6607
             ' Application settings are restored only after the other files are closed. If
             ' CloseOtherFiles fails, the return skips RestoreParamApplication and everything
             ' after it.
-            TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.TestComplete.RestoreParamPresentation(userParameters)
-            TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.TestComplete.CloseWorkingFile(Resources, 1)
-            readyState = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.TestComplete.CloseOtherFiles(Resources)
-            If readyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.IsOk Then
+            TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.TestComplete.RestoreParamPresentation(userParameters)
+            TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.TestComplete.CloseWorkingFile(Resources, 1)
+            readyState = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.TestComplete.CloseOtherFiles(Resources)
+            If readyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return readyState
             End If
 
-            TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.TestComplete.RestoreParamApplication(userParameters)
-            readyState = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-            If readyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.IsOk Then
+            TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.TestComplete.RestoreParamApplication(userParameters)
+            readyState = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
+            If readyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return readyState
             End If
 
 
             ' This runs only after the files in both folders have closed with IsOk.
-            TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.TestComplete.QuitAppForHiddenPresentation()
-            readyState = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My.Component.TestComplete.FinalTasks(Resources, Paths)
-            If readyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.IsOk Then
+            TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.TestComplete.QuitAppForHiddenPresentation()
+            readyState = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.TestComplete.FinalTasks(Resources, Paths)
+            If readyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return readyState
             End If

@@ -136,7 +136,7 @@ Friend Class AU2x6608
     'INIT
     Public Overrides Function Init() As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
 
-        Tracehelp.DebutTrace(Me.GetType.ToString())
+        Tracehelp.DebutTrace(Me.GetType.ToString(), "Init")
 
         Dim fileinfos As TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileInfos
         Dim folderinfos As TelbeFen.Mediaplus.Client.Plugin.Base.Component.FolderInfos
@@ -153,7 +153,7 @@ Friend Class AU2x6608
 
             folderinfos = New TelbeFen.Mediaplus.Client.Plugin.Base.Component.FolderInfos
             folderinfos.SourceFolder = Me.Paths.SourceFilePath
-            folderinfos.DestinationFolder = Me.Paths.DestinationFolder(Me.Resources)
+            folderinfos.DestinationFolder = Me.Paths.WorkingFolder(Me.Resources)
             ' File 1 is the presentation that is opened below and later looked up by this same
             ' destination name in PreTest and Test.
             fileinfos = New TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileInfos(CType(Me.Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_SourceName_1"), CType(Me.Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
@@ -411,7 +411,7 @@ Friend Class AU2x6608
     'TESTCOMPLETE
     Public Overrides Function TestComplete() As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
 
-        Tracehelp.DebutTrace(Me.GetType.ToString())
+        Tracehelp.DebutTrace(Me.GetType.ToString(), "TestComplete")
 
         Try
 
@@ -422,8 +422,8 @@ Friend Class AU2x6608
             If pREady.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' WhatIsDone is the only non-Ok state that gets a cleanup pass over the
                 ' destination and template folders.
-                If pREady.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.WhatIsDone Then
-                    pREady = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.DestinationFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+                If pREady.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                    pREady = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If pREady.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                         Return pREady
@@ -456,7 +456,7 @@ Friend Class AU2x6608
             My.Component.TestComplete.RestoreParamApplication(Me.userParameters)
 
             'Close the working presentation
-            pREady = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.DestinationFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+            pREady = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
             If pREady.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return pREady

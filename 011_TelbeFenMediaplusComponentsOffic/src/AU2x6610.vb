@@ -153,8 +153,8 @@ Friend Class AU2x6610
     Public Overrides Function Init() As AssignedUnit.ReadyState
 
         Tools.Tracehelp.DebutTrace(Me.GetType.ToString, "Init")
-        Dim FileSrc As Component.FileInfos
-        Dim FolderInfosSrc As Component.FolderInfos
+        Dim FileSrc As Base.Component.FileInfos
+        Dim FolderInfosSrc As Base.Component.FolderInfos
         Try
 
             Dim readyState As AssignedUnit.ReadyState = My.Component.Init.CommonTasks(Me.Resources, Me.Paths)
@@ -163,17 +163,17 @@ Friend Class AU2x6610
                 Return readyState
             End If
 
-            FolderInfosSrc = New Component.FolderInfos
+            FolderInfosSrc = New Base.Component.FolderInfos
             FolderInfosSrc.SourceFolder = Me.Paths.SourceFilePath
-            FolderInfosSrc.DestinationFolder = Me.Paths.WorkingFilePath(Me.Resources)
+            FolderInfosSrc.DestinationFolder = Me.Paths.WorkingFolder(Me.Resources)
 
             ' The destination name must stay the same as the one passed to Open below and to
             ' PreTest.GetPresentation. Otherwise the copied file is not the one graded.
-            FileSrc = New Component.FileInfos(Me.Resources.GetStringValue("File_SourceName_1"), Me.Resources.GetStringValue("File_DestinationName_1"))
+            FileSrc = New Base.Component.FileInfos(Me.Resources.GetStringValue("File_SourceName_1"), Me.Resources.GetStringValue("File_DestinationName_1"))
             FolderInfosSrc.FileInfosList.Add(FileSrc)
 
             ' On copy les fichiers sources dans le répertoire d’exécution en espérant tomber sur le répertoire workingfolder
-            Component.FileSystem.FileCopy(FolderInfosSrc, False)
+            Base.Component.FileSystem.FileCopy(FolderInfosSrc, False)
 
             My.Component.ApplicationManager.Application.Activate()
 
@@ -380,7 +380,7 @@ Friend Class AU2x6610
             Dim readystate As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Me.Resources)
             If (readystate.ReadyState <> 1) Then
                 If (readystate.ReadyState = 0) Then
-                    Dim readyState2 As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFilePath(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+                    Dim readyState2 As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If (readyState2.ReadyState <> 1) Then
                         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return readyState2

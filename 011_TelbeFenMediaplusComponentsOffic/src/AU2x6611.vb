@@ -70,7 +70,7 @@ Friend Class AU2x6611
             'On vérifie que l'application n'est pas déjà démarrée'
             currentState = My.Component.PreInit.isApplicationInstalled(Resources)
             'Si la premiere etape n'est pas terminee on fait rien
-            If currentState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If currentState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Each early return calls FinTrace first, so the DebutTrace above is matched
                 ' on this path too.
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
@@ -79,7 +79,7 @@ Friend Class AU2x6611
 
             'On verifie qu'aucune boite de dialogue n'est ouverte.
             currentState = My.Component.PreInit.IsDialogBoxClosed(Resources)
-            If currentState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If currentState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return currentState
             End If
@@ -93,7 +93,7 @@ Friend Class AU2x6611
             'Tâches finales de la phase d'initialisation
             currentState = My.Component.PreInit.FinalTasks(Resources)
             ' On verifie si l'etape est terminee
-            If currentState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If currentState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return currentState
             End If
@@ -132,7 +132,7 @@ Friend Class AU2x6611
             currentState = My.Component.Init.CommonTasks(Resources, Paths)
 
             ' On verifie si l'etape est terminee
-            If currentState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If currentState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "Init")
                 Return currentState
             End If
@@ -225,7 +225,7 @@ Friend Class AU2x6611
             'Tâches finales de la phase d'initialisationcomplete
             Dim currentState As Client.Plugin.Base.AssignedUnit.ReadyState
             currentState = My.Component.InitComplete.FinalTasks(Resources, Paths)
-            If currentState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If currentState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return currentState
             End If
@@ -254,7 +254,7 @@ Friend Class AU2x6611
             currentState = My.Component.PreTest.CommonTasks(Resources)
 
             ' On verifie si l'etape est terminee
-            If currentState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If currentState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return currentState
             End If
@@ -266,7 +266,7 @@ Friend Class AU2x6611
             currentState = My.Component.PreTest.GetPresentation(Resources, Paths, presentation, Resources.GetStringValue("File_DestinationName_1"))
 
             ' On verifie si l'etape est terminee
-            If currentState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If currentState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return currentState
             End If
@@ -274,7 +274,7 @@ Friend Class AU2x6611
             'Vérifier que le document est bien le document actif
             currentState = My.Component.PreTest.IsPresentationActive(Resources, presentation)
 
-            If currentState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If currentState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return currentState
             End If
@@ -283,7 +283,7 @@ Friend Class AU2x6611
             currentState = My.Component.PreTest.TagOk(Resources, presentation)
 
             ' On verifie si l'etape est terminee
-            If currentState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If currentState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return currentState
             End If
@@ -292,7 +292,7 @@ Friend Class AU2x6611
             currentState = My.Component.PreTest.FinalTasks(Resources)
 
             ' On verifie si l'etape est terminee
-            If currentState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If currentState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return currentState
             End If
@@ -329,7 +329,7 @@ Friend Class AU2x6611
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'Modification du Résultat
@@ -337,7 +337,7 @@ Friend Class AU2x6611
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_A")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             result.Score = 100
@@ -353,7 +353,7 @@ Friend Class AU2x6611
             Throw wex
         End Try
         Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As Client.Plugin.Base.AssignedUnit.ReadyState
@@ -367,15 +367,15 @@ Friend Class AU2x6611
             currentState = My.Component.TestComplete.CommonTasks(Resources)
 
             ' On verifie si l'etape est terminee
-            If currentState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If currentState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 'On termine le test Complete
-                If currentState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Terminate Then
+                If currentState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
 
                     'On ferme tous les fichiers ouverts pour cet exercice.
                     Dim loReadyState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     ' On verifie si l'etape est terminee
-                    If loReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                    If loReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         ' If closing fails on the Terminate path, this returns before
                         ' RestoreParamApplication runs, so the saved application settings are
                         ' not restored on that path.
@@ -406,7 +406,7 @@ Friend Class AU2x6611
             'aprés confirmation de l'utilisateur
             currentState = My.Component.TestComplete.CloseOtherFiles(Resources)
             ' On verifie si l'etape est terminee
-            If currentState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If currentState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Returning here skips RestoreParamApplication, which runs on this path only
                 ' once CloseOtherFiles has returned Ready.
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
@@ -419,7 +419,7 @@ Friend Class AU2x6611
             'Vérifier que tous les fichiers ouvert par cet exercice sont bien fermés
             currentState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
             ' On verifie si l'etape est terminee
-            If currentState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If currentState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return currentState
             End If
@@ -430,7 +430,7 @@ Friend Class AU2x6611
             'Tâches finales de la phase de testcomplete
             currentState = My.Component.TestComplete.FinalTasks(Resources, Paths)
             ' On verifie si l'etape est terminee
-            If currentState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If currentState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return currentState
             End If

@@ -15,7 +15,7 @@ Imports TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.Component
 
 
 Friend Class AU2x688001
-    Inherits TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnitModel
+    Inherits AssignedUnitModel
 
 
 
@@ -28,9 +28,9 @@ Friend Class AU2x688001
     ''' <summary>
     ''' Reports this unit as Html to the base model.
     ''' </summary>
-    Public Overrides ReadOnly Property Type() As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnitModel.enuAuType
+    Public Overrides ReadOnly Property Type() As AssignedUnitModel.enuAuType
         Get
-            Return TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnitModel.enuAuType.Html
+            Return AssignedUnitModel.enuAuType.Html
         End Get
     End Property
 
@@ -82,7 +82,7 @@ Friend Class AU2x688001
             Dim rdsHtmlExist As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.PreInit.IsHtmlFileExist(sHtmlPath, Me.Resources)
             ' If the page is missing, the non-Ready state is returned as is. The container is
             ' then not initialised and the base PreInit does not run.
-            If rdsHtmlExist.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If rdsHtmlExist.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return rdsHtmlExist
             End If
@@ -216,7 +216,7 @@ Friend Class AU2x688001
         Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
         ' This returns Ready itself and does not call the base Test, unlike the other stages,
         ' which end with the base call.
-        Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 

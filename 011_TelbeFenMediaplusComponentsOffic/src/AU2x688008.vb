@@ -66,7 +66,7 @@ Friend Class AU2x688008 : Inherits AssignedUnitModel
 
             ' The container is created only after the file check passes. Init and Test rely on it
             ' existing.
-            InitHtmlContainer(Me.Resources.Title)
+            ApplicationManager.InitHtmlContainer(Me.Resources.Title)
         Catch exw As WindowsApplicationException
 
             ' Exceptions that are already WindowsApplicationException are rethrown unchanged, so
@@ -93,7 +93,7 @@ Friend Class AU2x688008 : Inherits AssignedUnitModel
             Try
                 'Chargement de la page html dans la fenêtre sous jacente
                 'HtmlContainer est un object utilisé par le pere, le Pere utilise aussi cet objet.
-                HtmlContainer.SetContentPath(ptcTool.CombineUrl(Me.Paths.BaseAnimatedAusUri, {Me.Resources.GetStringValue("Var_AnimComp_Reference"), Me.Resources.GetStringValue("HtmlContainer_FileName")}))
+                ApplicationManager.HtmlContainer.SetContentPath(ptcTool.CombineUrl(Me.Paths.BaseAnimatedAusUri, {Me.Resources.GetStringValue("Var_AnimComp_Reference"), Me.Resources.GetStringValue("HtmlContainer_FileName")}))
             Catch exw As WindowsApplicationException
                 Tracehelp.FinTrace(Me.GetType.ToString, "Init")
                 Throw
@@ -154,7 +154,7 @@ Friend Class AU2x688008 : Inherits AssignedUnitModel
             result = New AssignedUnit.Result()
             ' Score is 100 only when the page's "Bravo" value converts to True, and 0 otherwise. A
             ' value that CBool cannot convert throws, and the caller sees it as Test_Error.
-            result.Score = If(CBool(HtmlContainer.InvokeMember("flash", "GetVariable", "Bravo")), 100, 0)
+            result.Score = If(CBool(ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "Bravo")), 100, 0)
             ' Only 0 and 100 are possible here, so any nonzero score gets the success message.
             If result.Score = 0 Then
                 result.Message = Me.Resources.GetBaseStringValue("Html_Response_A_AnimComp")

@@ -58,14 +58,14 @@ Friend Class AU2x688009
             Dim lReady As AssignedUnit.ReadyState = My.Component.PreInit.IsHtmlFileExist(lConfig, Resources)
             ' When the file is missing, return at once. The container is then never created
             ' and MyBase.PreInit is skipped.
-            If lReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.iOk Then
+            If lReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return lReady
             End If
 
             ' The container is created only after the file check passes. Init and Test use
             ' HtmlContainer and assume it exists.
-            ApplicationManager.InitHtmlContainer(Resources.Title)
+            My.Component.ApplicationManager.InitHtmlContainer(Resources.Title)
         Catch ex As Common.Exceptions.WindowsApplicationException
             ' A WindowsApplicationException is rethrown unchanged so that its own error number
             ' survives. Any other exception is wrapped below with this phase's number.
@@ -94,7 +94,7 @@ Friend Class AU2x688009
             Try
                 ' Loads the same page that PreInit checked, into the container PreInit
                 ' created.
-                ApplicationManager.HtmlContainer.SetContentPath(lvoCommon.CombineUrl(Paths.BaseAnimatedAusUri, _
+                My.Component.ApplicationManager.HtmlContainer.SetContentPath(lvoCommon.CombineUrl(Paths.BaseAnimatedAusUri, _
                     Resources.GetStringValue("Var_AnimComp_Reference"), Resources.GetStringValue("HtmlContainer_FileName")))
             Catch ex As Common.Exceptions.WindowsApplicationException
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Init")
@@ -169,7 +169,7 @@ Friend Class AU2x688009
             ' The score is all or nothing: 100 when the animation's "Bravo" variable converts
             ' to True, otherwise 0. If the returned value cannot convert to Boolean, the cast
             ' throws and the error is reported as AU2x688009_Test_Error.
-            result.Score = If(CBool(ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "Bravo")), 100, 0)
+            result.Score = If(CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "Bravo")), 100, 0)
             ' The message follows the score, so a score of 0 always gets the response hint and
             ' 100 gets the well-done text.
             If result.Score = 0 Then
@@ -194,7 +194,7 @@ Friend Class AU2x688009
         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
         ' This returns iOk whatever the score, and MyBase.Test is not called. A failed
         ' exercise shows only in result.Score, not in the ready state.
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.iOk)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As AssignedUnit.ReadyState
@@ -202,7 +202,7 @@ Friend Class AU2x688009
         Try
             ' Closes the container opened in PreInit. Test must read the animation variable
             ' before this phase runs.
-            ApplicationManager.CloseHtmlContainer()
+            My.Component.ApplicationManager.CloseHtmlContainer()
         Catch ex As Common.Exceptions.WindowsApplicationException
             Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw

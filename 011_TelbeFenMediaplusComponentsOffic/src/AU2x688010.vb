@@ -66,7 +66,7 @@ Friend Class AU2x688010
 
             ' When the file is not ready, this returns early without creating the HTML container
             ' and without calling the base PreInit.
-            If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes Then
+            If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return oReadyState
             End If
@@ -192,7 +192,7 @@ Friend Class AU2x688010
         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
         ' A failed exercise still returns Yes. Failure is carried by the score of 0, not by the
         ' ready state.
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Yes)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As AssignedUnit.ReadyState

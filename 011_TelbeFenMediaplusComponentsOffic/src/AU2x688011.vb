@@ -74,7 +74,7 @@ Friend Class AU2x688011
             Dim readyStat As AssignedUnit.ReadyState = My.Component.PreInit.IsHtmlFileExist(stHtmlFile, Resources)
             ' When the file check is not Ready, its state is returned as it is. In that case the
             ' HTML container is never created and the base PreInit is skipped.
-            If readyStat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyStat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Call Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return readyStat
             End If
@@ -212,7 +212,7 @@ Friend Class AU2x688011
         Call Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Ok")
         ' A completed test always reports Ready, whatever the score, and does not call the base
         ' Test.
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As AssignedUnit.ReadyState

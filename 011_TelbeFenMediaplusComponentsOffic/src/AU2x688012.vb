@@ -64,7 +64,7 @@ Friend Class AU2x688012
             Dim ReadyState As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.PreInit.IsHtmlFileExist(PageReference, Resources)
             ' When the page is not Ready, the state is returned as-is and the container is never
             ' created, so MyBase.PreInit is skipped.
-            If ReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return ReadyState
             End If
@@ -195,7 +195,7 @@ Friend Class AU2x688012
         ' The "Ok" trace is only reached when scoring finished without an exception.
         Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Ok")
         ' Test returns Ready itself and does not call MyBase.Test.
-        Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState

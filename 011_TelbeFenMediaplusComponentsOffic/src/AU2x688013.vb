@@ -105,7 +105,7 @@ Friend Class AU2x688013
             Dim strFileheck As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.PreInit.IsHtmlFileExist(url, Resources)
             ' If the file check fails, its state goes back to the caller unchanged. The container
             ' is then never created and the base PreInit is skipped.
-            If strFileheck.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If strFileheck.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Every exit path ends the trace, so each DebutTrace gets a matching FinTrace.
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return strFileheck
@@ -261,7 +261,7 @@ Friend Class AU2x688013
         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
         ' Unlike the other phases, Test doesn't call its base implementation. It returns ReadyOk
         ' whenever scoring completes.
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyOk)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 

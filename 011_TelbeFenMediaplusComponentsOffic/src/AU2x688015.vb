@@ -6,7 +6,7 @@ Imports TelbeFen.Mediaplus.Client.Plugin.Base
 Imports TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit
 Imports TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.Tools
 Imports TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.Localization
-Imports TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.My
+Imports TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My
 Imports TelbeFen.Common.Exceptions.BaseException
 
 Friend Class AU2x688015
@@ -65,7 +65,7 @@ Friend Class AU2x688015
             End If
             ' The container is created only after the file check passes, because Init and Test
             ' use it directly.
-            ApplicationManager.InitHtmlContainer(Resources.Title)
+            My.Component.ApplicationManager.InitHtmlContainer(Resources.Title)
 
         Catch ex As WindowsApplicationException
             ' Exceptions that already carry an error number are rethrown unchanged, so the
@@ -91,7 +91,7 @@ Friend Class AU2x688015
         Tracehelp.DebutTrace(Me.GetType.ToString, "Init")
         Try
             Try
-                ApplicationManager.HtmlContainer.SetContentPath(objCommon.CombineUrl(Paths.BaseAnimatedAusUri, Resources.GetStringValue("Var_AnimComp_Reference"), Resources.GetStringValue("HtmlContainer_FileName")))
+                My.Component.ApplicationManager.HtmlContainer.SetContentPath(objCommon.CombineUrl(Paths.BaseAnimatedAusUri, Resources.GetStringValue("Var_AnimComp_Reference"), Resources.GetStringValue("HtmlContainer_FileName")))
             Catch ex2 As WindowsApplicationException
                 Tracehelp.FinTrace(Me.[GetType]().ToString, "Init")
                 Throw
@@ -161,7 +161,7 @@ Friend Class AU2x688015
             ' CBool converts whatever the animation returns for "Bravo": a true value scores
             ' 100 and anything false scores 0. A value CBool cannot convert raises an
             ' exception, which is reported under the Test error number.
-            result.Score = If(CBool(ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "Bravo")), 100, 0)
+            result.Score = If(CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "Bravo")), 100, 0)
             ' The score can only be 0 or 100 here, so a zero score is the only failure case
             ' and gets the answer message.
             If result.Score = 0 Then
@@ -190,7 +190,7 @@ Friend Class AU2x688015
         Tracehelp.DebutTrace(Me.GetType.ToString, "TestComplete")
         Try
             ' The embedded browser window is closed only after Test has read the flag from it.
-            ApplicationManager.CloseHtmlContainer()
+            My.Component.ApplicationManager.CloseHtmlContainer()
         Catch ex As WindowsApplicationException
             Tracehelp.FinTrace(Me.[GetType]().ToString(), "TestComplete")
             Throw

@@ -152,7 +152,7 @@ Friend Class AU2x699001
 
             ' A page that is not ready is returned as is. This skips the FinTrace below, the
             ' container setup and MyBase.PreInit.
-            If value.ReadyState <> ReadyState.EnuReadyState.Yes Then
+            If value.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return value
             End If
 
@@ -205,9 +205,9 @@ Friend Class AU2x699001
             Dim Folder As FolderInfos = New FolderInfos
 
             ' Files come from the Anims folder under SourceFilePath. Each exercise gets its
-            ' own folder, named by Var_MES_Reference, under Paths.Item(Resources).
+            ' own folder, named by Var_MES_Reference, under Paths.WorkingFolder(Resources).
             Folder.SourceFolder = IO.Path.Combine(Paths.SourceFilePath, "Anims")
-            Folder.DestinationFolder = IO.Path.Combine(Me.Paths.Item(Resources),
+            Folder.DestinationFolder = IO.Path.Combine(Me.Paths.WorkingFolder(Resources),
                  Resources.GetStringValue("Var_MES_Reference"))
 
             Dim fi As FileInfos = New FileInfos(
@@ -395,7 +395,7 @@ Friend Class AU2x699001
 
         ' The ready state is Yes whatever the score, because the outcome travels only in
         ' result.
-        Return New ReadyState(ReadyState.EnuReadyState.Yes)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
     End Function
     ''' <summary>
@@ -418,9 +418,9 @@ Friend Class AU2x699001
                 ' rethrown. The HTML container then stays open, and MyBase.TestComplete is not
                 ' called.
                 My.Component.TestComplete.CloseExplorerWindow(Me.Resources)
-                ' Paths.Item(Resources) is the root that Init copied and unpacked into, so the
+                ' Paths.WorkingFolder(Resources) is the root that Init copied and unpacked into, so the
                 ' exercise files are removed with it.
-                TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileSystem.EmptyTheFolder(Paths.Item(Resources))
+                TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileSystem.EmptyTheFolder(Paths.WorkingFolder(Resources))
             Catch ex As Exception
                 With messageBoxContent
                     .Message = Me.Resources.GetStringValue("General_Message_AP")

@@ -80,7 +80,7 @@ Friend Class AU2x699002
             Dim mReady As AssignedUnit.ReadyState = My.Component.PreInit.IsHtmlFileExist(filePath, Resources)
             ' When the HTML page is missing, the check's state is returned as is. The
             ' container is not created and MyBase.PreInit is not called.
-            If mReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If mReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return mReady
             Else
                 ApplicationManager.InitHtmlContainer(Resources.Title)
@@ -115,7 +115,7 @@ Friend Class AU2x699002
             ' matches the path segments used for the page URL in PreInit and below.
             fis = New FolderInfos With {
                 .SourceFolder = Path.Combine(Paths.SourceFilePath, "Anims"),
-                .DestinationFolder = Path.Combine(Paths.Item(Resources),
+                .DestinationFolder = Path.Combine(Paths.WorkingFolder(Resources),
               Resources.GetStringValue("Var_MES_Reference"))
             }
 
@@ -256,7 +256,7 @@ Friend Class AU2x699002
         End Try
         Tracehelp.FinTrace([GetType].ToString(), NameOf(Test), "Ok")
         ' Returns Ready directly; MyBase.Test is not called.
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
 #End Region
@@ -276,7 +276,7 @@ Friend Class AU2x699002
                 My.Component.TestComplete.CloseExplorerWindow(Resources)
                 ' This empties the parent of the folder that Init filled, so everything
                 ' unpacked under the MES reference subfolder is removed.
-                FileSystem.EmptyTheFolder(Paths.Item(Resources))
+                FileSystem.EmptyTheFolder(Paths.WorkingFolder(Resources))
 
             Catch ex As Exception
                 With message

@@ -71,7 +71,7 @@ Friend Class AU2x699005
             Dim CurrentRS As AssignedUnit.ReadyState = My.Component.PreInit.IsHtmlFileExist(Common.CombineUrl(Paths.BaseAnimatedAusUri, Resources.GetStringValue("Var_MES_Reference"), Resources.GetStringValue("HtmlContainer_FileName_MES")), Resources)
             ' When the Html page check is not Ready, its state is returned as it is. The Html
             ' container is not initialised and MyBase.PreInit is not called.
-            If CurrentRS.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If CurrentRS.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return CurrentRS
             Else
                 'Initialisation du contener html
@@ -107,7 +107,7 @@ Friend Class AU2x699005
             Try
                 FLIs = New BaseComponent.FolderInfos
                 FLIs.SourceFolder = IO.Path.Combine(Paths.SourceFilePath, "Anims")
-                FLIs.DestinationFolder = IO.Path.Combine(Paths.Item(Resources), Resources.GetStringValue("Var_MES_Reference"))
+                FLIs.DestinationFolder = IO.Path.Combine(Paths.WorkingFolder(Resources), Resources.GetStringValue("Var_MES_Reference"))
 
                 FI = New BaseComponent.FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
                 FLIs.FileInfosList.Add(FI)
@@ -241,7 +241,7 @@ Friend Class AU2x699005
 
         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
         ' Test returns Ready itself and does not call MyBase.Test.
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     ''' <summary>
@@ -264,7 +264,7 @@ Friend Class AU2x699005
                 My.Component.TestComplete.CloseExplorerWindow(Resources)
 
                 ' Ajouter le code pour vider le shared
-                BaseComponent.FileSystem.EmptyTheFolder(Paths.Item(Resources))
+                BaseComponent.FileSystem.EmptyTheFolder(Paths.WorkingFolder(Resources))
 
             Catch ex As Exception
                 With msgb

@@ -63,7 +63,7 @@ Friend Class AU2x699006
 
        Public Overrides Function PreInit() As AssignedUnit.ReadyState
            Dim strHtmlFilePath As String
-           DebutTrace(Me.GetType().ToString(), "PreInit")
+           Tools.Tracehelp.DebutTrace(Me.GetType().ToString(), "PreInit")
            Try
                strHtmlFilePath = Common.CombineUrl(Paths.BaseAnimatedAusUri, Resources.GetStringValue("Var_MES_Reference"), Resources.GetStringValue("HtmlContainer_FileName_MES"))
                Dim oState As AssignedUnit.ReadyState = My.Component.PreInit.IsHtmlFileExist(strHtmlFilePath, Resources)
@@ -74,68 +74,68 @@ Friend Class AU2x699006
                End If
                My.Component.ApplicationManager.InitHtmlContainer(Resources.Title)
            Catch oEx As WindowsApplicationException
-               FinTrace(Me.GetType().ToString(), "PreInit")
+               Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
                Throw
            Catch oEx As Exception
                Dim oWaEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType().ToString(), oEx)
                oWaEx.ErrorNumber = enuExceptionNumber.AU2x699006_PreInit_Error
                Trace.TraceError("Error : " & oWaEx.ToString())
-               FinTrace(Me.GetType().ToString(), "PreInit")
+               Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
                Throw oWaEx
            End Try
-           FinTrace(Me.GetType().ToString(), "PreInit")
+           Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
            Return MyBase.PreInit()
        End Function
 
        Public Overrides Function Init() As AssignedUnit.ReadyState
-           Dim objFolders As Component.FolderInfos
-           Dim objFiles As Component.FileInfos
-           DebutTrace(Me.GetType().ToString(), "Init")
+           Dim objFolders As Base.Component.FolderInfos
+           Dim objFiles As Base.Component.FileInfos
+           Tools.Tracehelp.DebutTrace(Me.GetType().ToString(), "Init")
            Try
-               objFolders = New Component.FolderInfos()
+               objFolders = New Base.Component.FolderInfos()
                objFolders.SourceFolder = IO.Path.Combine(Paths.SourceFilePath, "Anims")
                objFolders.DestinationFolder = IO.Path.Combine(Paths(Resources), Resources.GetStringValue("Var_MES_Reference"))
-               objFiles = New Component.FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
+               objFiles = New Base.Component.FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
                objFolders.FileInfosList.Add(objFiles)
                ' The archive is copied first, then extracted from the source folder into the same
                ' destination folder.
-               Component.FileSystem.FileCopy(objFolders, False)
-               Component.FileSystem.ExtractFile(IO.Path.Combine(objFolders.SourceFolder, Resources.GetStringValue("File_SourceName_1")), objFolders.DestinationFolder, True)
+               Base.Component.FileSystem.FileCopy(objFolders, False)
+               Base.Component.FileSystem.ExtractFile(IO.Path.Combine(objFolders.SourceFolder, Resources.GetStringValue("File_SourceName_1")), objFolders.DestinationFolder, True)
                ' The container is pointed at the page only after extraction, so it loads the
                ' freshly extracted content.
                My.Component.ApplicationManager.HtmlContainer.SetContentPath(Common.CombineUrl(Paths.BaseAnimatedAusUri, Resources.GetStringValue("Var_MES_Reference"), Resources.GetBaseStringValue("HtmlContainer_FileName_MES")))
            Catch oEx As WindowsApplicationException
-               FinTrace(Me.GetType().ToString(), "Init")
+               Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Init")
                Throw
            Catch oEx As Exception
                Dim oWaEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString(), oEx)
                oWaEx.ErrorNumber = enuExceptionNumber.AU2x699006_Init_Error
                Trace.TraceError("Error : " & oWaEx.ToString())
-               FinTrace(Me.GetType().ToString(), "Init")
+               Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Init")
                Throw oWaEx
            Finally
                objFolders = Nothing
                objFiles = Nothing
            End Try
-           FinTrace(Me.GetType().ToString(), "Init")
+           Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Init")
            Return MyBase.Init()
        End Function
 
        Public Overrides Function InitComplete() As AssignedUnit.ReadyState
-           DebutTrace(Me.GetType().ToString(), "InitComplete")
+           Tools.Tracehelp.DebutTrace(Me.GetType().ToString(), "InitComplete")
            Try
                My.Component.InitComplete.testSave = False
            Catch oEx As WindowsApplicationException
-               FinTrace(Me.GetType().ToString(), "InitComplete")
+               Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                Throw
            Catch oEx As Exception
                Dim oWaEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString(), oEx)
                oWaEx.ErrorNumber = enuExceptionNumber.AU2x699006_InitComplete_Error
                Trace.TraceError("Error : " & oWaEx.ToString())
-               FinTrace(Me.GetType().ToString(), "InitComplete")
+               Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                Throw oWaEx
            End Try
-           FinTrace(Me.GetType().ToString(), "InitComplete")
+           Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "InitComplete")
            Return MyBase.InitComplete()
        End Function
 
@@ -144,26 +144,26 @@ Friend Class AU2x699006
 #Region "Test"
 
        Public Overrides Function PreTest() As AssignedUnit.ReadyState
-           DebutTrace(Me.GetType().ToString(), "PreTest")
+           Tools.Tracehelp.DebutTrace(Me.GetType().ToString(), "PreTest")
            Try
            Catch oEx As WindowsApplicationException
-               FinTrace(Me.GetType().ToString(), "PreTest")
+               Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                Throw
            Catch oEx As Exception
                Dim oWaEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType().ToString(), oEx)
                oWaEx.ErrorNumber = enuExceptionNumber.AU2x699006_PreTest_Error
                Trace.TraceError("Error : " & oWaEx.ToString())
-               FinTrace(Me.GetType().ToString(), "PreTest")
+               Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                Throw oWaEx
            End Try
-           FinTrace(Me.GetType().ToString(), "PreTest")
+           Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
            Return MyBase.PreTest()
        End Function
 
        Public Overrides Function Test(ByRef result As Interfaces.AssignedUnit.Result) As AssignedUnit.ReadyState
            Dim bNoCheck As Boolean
            Dim strItemsNotChecked As String
-           DebutTrace(Me.GetType().ToString(), "Test")
+           Tools.Tracehelp.DebutTrace(Me.GetType().ToString(), "Test")
            Try
                result = New Interfaces.AssignedUnit.Result
                ' Scoring is all or nothing: 100 when the animation's "Bravo" variable is true,
@@ -188,17 +188,17 @@ Friend Class AU2x699006
                    End If
                End If
            Catch oEx As WindowsApplicationException
-               FinTrace(Me.GetType().ToString(), "Test")
+               Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Test")
                Throw
            Catch oEx As Exception
                Dim oWaEx As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType().ToString(), oEx)
                oWaEx.ErrorNumber = enuExceptionNumber.AU2x699006_Test_Error
                Trace.TraceError("Error : " & oWaEx.ToString())
-               FinTrace(Me.GetType().ToString(), "Test")
+               Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Test")
                Throw oWaEx
            End Try
            ' The "Ok" marker is traced only when scoring finished without an exception.
-           FinTrace(Me.GetType().ToString(), "Test", "Ok")
+           Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
            ' Test returns Ok directly instead of calling the base implementation.
            Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
        End Function
@@ -206,12 +206,12 @@ Friend Class AU2x699006
        Public Overrides Function TestComplete() As AssignedUnit.ReadyState
            Dim objMessageBox As New Base.V1.Forms.MessageBoxContent
            Common = New Tools.Common()
-           DebutTrace(Me.GetType().ToString(), "TestComplete")
+           Tools.Tracehelp.DebutTrace(Me.GetType().ToString(), "TestComplete")
            Try
                My.Component.TestComplete.CloseExplorerWindow(Resources)
-               Component.FileSystem.EmptyTheFolder(Paths(Resources))
+               Base.Component.FileSystem.EmptyTheFolder(Paths(Resources))
            Catch oEx As Exception
-               FinTrace(Me.GetType().ToString(), "TestComplete", "ShowDialogAndWaitForManualAction")
+               Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete", "ShowDialogAndWaitForManualAction")
                objMessageBox.Message = Resources.GetStringValue("General_Message_AP")
                objMessageBox.Title = Resources.GetStringValue("MessageBox_Title_Warning")
                objMessageBox.Buttons = System.Windows.Forms.MessageBoxButtons.OK
@@ -222,16 +222,16 @@ Friend Class AU2x699006
                ' The HTML container is closed only after the cleanup above succeeded.
                My.Component.ApplicationManager.CloseHtmlContainer()
            Catch oEx As WindowsApplicationException
-               FinTrace(Me.GetType().ToString(), "TestComplete")
+               Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                Throw
            Catch oEx As Exception
                Dim oWaEx As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType().ToString(), oEx)
                oWaEx.ErrorNumber = enuExceptionNumber.AU2x699006_TestComplete_Error
                Trace.TraceError("Error : " & oWaEx.ToString())
-               FinTrace(Me.GetType().ToString(), "TestComplete")
+               Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                Throw oWaEx
            End Try
-           FinTrace(Me.GetType().ToString(), "TestComplete")
+           Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
            Return MyBase.TestComplete()
        End Function
 

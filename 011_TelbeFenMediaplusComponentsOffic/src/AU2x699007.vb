@@ -77,7 +77,7 @@ Friend Class AU2x699007
             State = My.Component.PreInit.IsHtmlFileExist(HtmlFilePath, Me.Resources)
             ' When the page check is not Ready, its state is returned as it is. The container
             ' is then not initialised and the base PreInit is not called.
-            If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return State
             End If
             My.Component.ApplicationManager.InitHtmlContainer(Me.Resources.Title)
@@ -222,7 +222,7 @@ Friend Class AU2x699007
         Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
         ' Test reports Ready whenever the answers could be read, whatever the score. It does
         ' not call the base Test.
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As AssignedUnit.ReadyState

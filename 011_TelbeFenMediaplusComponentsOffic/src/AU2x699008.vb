@@ -77,7 +77,7 @@ Friend Class AU2x699008
 
       Dim xResult = My.Component.PreInit.IsHtmlFileExist(xPathString, Resources)
       'do not continue if the file source doesn't exist 
-      If Not xResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If Not xResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
         Return xResult
       Else
         My.Component.ApplicationManager.InitHtmlContainer(Resources.Title)
@@ -109,7 +109,7 @@ Friend Class AU2x699008
     Try
       FolderInfos = New FolderInfos()
       FolderInfos.SourceFolder = IO.Path.Combine(Paths.SourceFilePath, "Anims")
-      FolderInfos.DestinationFolder = System.IO.Path.Combine(Paths.Item(Resources), Resources.GetStringValue("Var_MES_Reference"))
+      FolderInfos.DestinationFolder = System.IO.Path.Combine(Paths.WorkingFolder(Resources), Resources.GetStringValue("Var_MES_Reference"))
       FileInfos = New FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
 
       FolderInfos.FileInfosList.Add(FileInfos)
@@ -220,7 +220,7 @@ Friend Class AU2x699008
     End Try
     Tracehelp.FinTrace(Me.GetType().ToString, "Test", "Ok")
     ' Test returns Ready whenever no exception occurs, whatever the score.
-    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
   End Function
 
   Public Overrides Function TestComplete() As AssignedUnit.ReadyState

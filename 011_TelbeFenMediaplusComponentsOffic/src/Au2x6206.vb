@@ -75,14 +75,14 @@ Friend Class AU2x6206
            readyState = My.Component.PreInit.isApplicationInstalled(resources)
            ' Each early return closes the trace itself, because the final FinTrace and
            ' MyBase.PreInit are reached only when every check is Ready.
-           If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+           If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
                Return readyState
            End If
 
            'Vérification de l'absence de boite de dialogue
            readyState = My.Component.PreInit.IsDialogBoxClosed(resources)
-           If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+           If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
                Return readyState
            End If
@@ -94,7 +94,7 @@ Friend Class AU2x6206
            userParameters = My.Component.PreInit.SaveParamApplication(Resources)
 
            readyState = My.Component.PreInit.FinalTasks(Resources)
-           If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+           If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
                Return readyState
            End If
@@ -116,25 +116,25 @@ Friend Class AU2x6206
    Public Overrides Function Init() As AssignedUnit.ReadyState
        Tools.Tracehelp.DebutTrace(Me.GetType().ToString(), "Init")
        Dim readyState As AssignedUnit.ReadyState
-       Dim filesInfos As Component.FileInfos
-       Dim foldersInfos As Component.FolderInfos
+       Dim filesInfos As Base.Component.FileInfos
+       Dim foldersInfos As Base.Component.FolderInfos
 
        Try
 
            'action commune
            readyState = My.Component.Init.CommonTasks(Resources, Paths)
-           If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+           If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Init")
                Return readyState
            End If
-           foldersInfos = New Component.FolderInfos
+           foldersInfos = New Base.Component.FolderInfos
            foldersInfos.SourceFolder = Paths.SourceFilePath
            foldersInfos.DestinationFolder = Paths(Resources)
            ' The learner works on a copy under the destination name. The source practice file is
            ' only read.
-           filesInfos = New Component.FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
+           filesInfos = New Base.Component.FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
            foldersInfos.FileInfosList.Add(filesInfos)
-           Component.FileSystem.FileCopy(foldersInfos, False)
+           Base.Component.FileSystem.FileCopy(foldersInfos, False)
 
            My.Component.ApplicationManager.Application.Activate()
            ' Opens the copy editable and with a window (ReadOnly and Untitled false, WithWindow
@@ -193,7 +193,7 @@ Friend Class AU2x6206
            My.Component.ApplicationManager.Application.CommandBars.ExecuteMso("FileSave")
 
            readyState = My.Component.InitComplete.FinalTasks(Resources, Paths)
-           If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+           If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                Return readyState
            End If
@@ -219,7 +219,7 @@ Friend Class AU2x6206
        Dim readyState As AssignedUnit.ReadyState
        Try
            readyState = My.Component.PreTest.CommonTasks(Resources)
-           If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+           If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                Return readyState
            End If
@@ -228,19 +228,19 @@ Friend Class AU2x6206
            My.Component.ApplicationManager.Activate(False)
 
            readyState = My.Component.PreTest.GetPresentation(Resources, Paths, presentation, Resources.GetStringValue("File_DestinationName_1"))
-           If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+           If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                Return readyState
            End If
 
            readyState = My.Component.PreTest.IsPresentationActive(Resources, presentation)
-           If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+           If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                Return readyState
            End If
 
            readyState = My.Component.PreTest.TagOk(Resources, presentation)
-           If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+           If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                Return readyState
            End If
@@ -248,27 +248,27 @@ Friend Class AU2x6206
            ' The slide count must pass before any slide index is used, since slide 3 and the
            ' value 5 are used in the later checks.
            readyState = My.Component.PreTest.SlidesOk(Resources, presentation, 5)
-           If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+           If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                Return readyState
            End If
 
            'Récupération du tag:
            readyState = My.Component.PreTest.TagShapeOk(Resources, presentation, 3, "JALRALOR2", shapeStateJALRALOR2_3, False)
-           If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+           If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                Return readyState
            End If
 
            readyState = My.Component.PreTest.IsNumberparagraphOK(Resources, presentation, 3, shapeStateJALRALOR2_3.ShapeIndex, userParameters.NumberParagraph)
-           If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+           If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                Return readyState
            End If
 
            ' CheckLayout reads Shapes(2) of the same customlayout, so it runs only after
            ' IsSlideMasterOK has returned Ready.
            readyState = My.Component.PreTest.IsSlideMasterOK(Resources, presentation, shapeCount, 3, 5, customlayout, shapeLayout)
-           If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+           If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                Return readyState
            End If
@@ -276,13 +276,13 @@ Friend Class AU2x6206
            ' Layout errors return ShowDialogAndStartAgain instead of a score, so the learner is
            ' warned and the test restarts rather than being graded.
            readyState = CheckLayout(Resources, presentation, customlayout)
-           If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+           If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                Return readyState
            End If
 
            readyState = My.Component.PreTest.FinalTasks(Resources)
-           If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+           If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                Return readyState
            End If
@@ -326,17 +326,17 @@ Friend Class AU2x6206
                result.Score = 0
                result.Message = Resources.GetStringValue("Html_Response_C")
                Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_C")
-               Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+               Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
            ElseIf textFrame.TextRange.Paragraphs(8).ParagraphFormat.Bullet.Character = 61557 And textFrame.TextRange.Paragraphs(8).ParagraphFormat.Bullet.Font.Name = "Wingdings 3" And textFrame.TextRange.Paragraphs(8).ParagraphFormat.Bullet.Type = O.PowerPoint.PpBulletType.ppBulletUnnumbered Then
                result.Score = 0
                result.Message = Resources.GetStringValue("Html_Response_A")
                Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_A")
-               Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+               Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
            ElseIf (Not textFrame.TextRange.Paragraphs(8).ParagraphFormat.Bullet.Character = 36) And (Not textFrame.TextRange.Paragraphs(8).ParagraphFormat.Bullet.Character = 61476) Or (Not textFrame.TextRange.Paragraphs(8).ParagraphFormat.Bullet.Font.Name = "Wingdings") Then
                result.Score = 0
                result.Message = Resources.GetStringValue("Html_Response_B")
                Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
-               Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+               Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
            End If
 
            'Test sur les autres paragraphes
@@ -360,17 +360,17 @@ Friend Class AU2x6206
                result.Score = 0
                result.Message = Resources.GetStringValue("Html_Response_F")
                Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_F")
-               Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+               Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
            ElseIf (Not textFrame.TextRange.Paragraphs(9).ParagraphFormat.Bullet.Character = 61557) And textFrame.TextRange.Paragraphs(9).ParagraphFormat.Bullet.Visible = Core.MsoTriState.msoTrue Then
                result.Score = 0
                result.Message = Resources.GetStringValue("Html_Response_E")
                Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_E")
-               Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+               Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
            ElseIf textFrame.TextRange.Paragraphs(9).ParagraphFormat.Bullet.Visible = Core.MsoTriState.msoTrue Then
                result.Score = 0
                result.Message = Resources.GetStringValue("Html_Response_D")
                Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_D")
-               Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+               Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
            End If
 
            numPar = 1
@@ -381,7 +381,7 @@ Friend Class AU2x6206
                    result.Score = 0
                    result.Message = Resources.GetStringValue("Html_Response_G")
                    Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_G")
-                   Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                   Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                End If
                numPar += 1
            End While
@@ -407,7 +407,7 @@ Friend Class AU2x6206
        End Try
 
        Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
-       Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+       Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
    End Function
 
    Public Overrides Function TestComplete() As AssignedUnit.ReadyState
@@ -415,15 +415,15 @@ Friend Class AU2x6206
        Tools.Tracehelp.DebutTrace(Me.GetType().ToString(), "TestComplete")
        Try
            readyState = My.Component.TestComplete.CommonTasks(Resources)
-           If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+           If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                ' On NotReady, files left open in the working and template folders are closed
                ' before application settings are restored. Any other non-Ready state only
                ' restores settings. Both paths return the original state and skip
                ' RestoreParamPresentation.
-               If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.NotReady Then
+               If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                    'fermeture de fichiers ouverts par l'utilisateur 
                    Dim newReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                   If newReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                   If newReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                        Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                        Return newReadyState
                    End If
@@ -442,7 +442,7 @@ Friend Class AU2x6206
            My.Component.TestComplete.CloseWorkingFile(Resources, 1)
            'fermeture de fichiers ouverts par l'utilisateur 
            readyState = My.Component.TestComplete.CloseOtherFiles(Resources)
-           If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+           If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                Return readyState
            End If
@@ -451,7 +451,7 @@ Friend Class AU2x6206
 
            'fermeture de fichiers ouverts par l'utilisateur 
            readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-           If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+           If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                Return readyState
            End If
@@ -460,7 +460,7 @@ Friend Class AU2x6206
            My.Component.TestComplete.QuitAppForHiddenPresentation()
 
            readyState = My.Component.TestComplete.FinalTasks(Resources, Paths)
-           If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+           If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                Return readyState
            End If
@@ -522,7 +522,7 @@ Friend Class AU2x6206
            End If
 
            Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "CheckLayout", "OK")
-           Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready, messageBoxContent)
+           Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok, messageBoxContent)
        Catch wae As WindowsApplicationException
            Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "CheckLayout")
            Throw

@@ -74,26 +74,26 @@ Friend Class AU2x6205
 
             'LES PRECONTROLES
             '-----------------------------------------------------Contrôle de la présence de l'application attendue
-            Dim state As ReadyState = Office.V2013.Powerpoint.My.Component.PreInit.isApplicationInstalled(Resources)
+            Dim state As ReadyState = Office.V2013.Powerpoint.AssignedUnits.My.Component.PreInit.isApplicationInstalled(Resources)
             If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return state
             End If
             '---------------------------------------------- Contrôle de la présence de boites de dialogue des applications
-            state = Office.V2013.Powerpoint.My.Component.PreInit.IsDialogBoxClosed(Resources)
+            state = Office.V2013.Powerpoint.AssignedUnits.My.Component.PreInit.IsDialogBoxClosed(Resources)
             If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return state
             End If
 
             'LES TACHES COMMUNES
-            Office.V2013.Powerpoint.My.Component.PreInit.CommonTasks(Resources.ApplicationProcessName, Resources, Paths, Nothing)
+            Office.V2013.Powerpoint.AssignedUnits.My.Component.PreInit.CommonTasks(Resources.ApplicationProcessName, Resources, Paths, Nothing)
 
             'SAUVEGARDE DES PARAMETRES * PARAMETRES DE L'APPLICATION 
-            savedParameters = Office.V2013.Powerpoint.My.Component.PreInit.SaveParamApplication(Resources)
+            savedParameters = Office.V2013.Powerpoint.AssignedUnits.My.Component.PreInit.SaveParamApplication(Resources)
 
             'LES TACHES FINALES
-            state = Office.V2013.Powerpoint.My.Component.PreInit.FinalTasks(Resources)
+            state = Office.V2013.Powerpoint.AssignedUnits.My.Component.PreInit.FinalTasks(Resources)
             If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return state
@@ -132,7 +132,7 @@ Friend Class AU2x6205
             'LES PRECONTROLES
 
             'LES TACHES COMMUNES
-            Dim state As ReadyState = Office.V2013.Powerpoint.My.Component.Init.CommonTasks(Resources, Paths)
+            Dim state As ReadyState = Office.V2013.Powerpoint.AssignedUnits.My.Component.Init.CommonTasks(Resources, Paths)
             If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "Init")
                 Return state
@@ -151,20 +151,20 @@ Friend Class AU2x6205
             TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileSystem.FileCopy(foldersInfos, False)
 
             'ACTIVATION DE POWERPOINT 
-            Office.V2013.Powerpoint.My.Component.ApplicationManager.Application.Activate()
+            Office.V2013.Powerpoint.AssignedUnits.My.Component.ApplicationManager.Application.Activate()
             'ACTIVATION PRESENTATION 
-            presentation = Office.V2013.Powerpoint.My.Component.ApplicationManager.Application.Presentations.Open(Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")))
+            presentation = Office.V2013.Powerpoint.AssignedUnits.My.Component.ApplicationManager.Application.Presentations.Open(Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")))
 
             If Not presentation Is Nothing Then
                 ' The window is maximized only when the file opened. A Nothing presentation
                 ' then fails in InitComplete.
-                Office.V2013.Powerpoint.My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Ppt.PpWindowState.ppWindowMaximized
+                Office.V2013.Powerpoint.AssignedUnits.My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Ppt.PpWindowState.ppWindowMaximized
             End If
             'Sauvegarde des paramètres presentation
-            Office.V2013.Powerpoint.My.Component.Init.SaveParamPresentation(savedParameters)
+            Office.V2013.Powerpoint.AssignedUnits.My.Component.Init.SaveParamPresentation(savedParameters)
 
             'LES TACHES FINALES
-            Office.V2013.Powerpoint.My.Component.Init.FinalTasks(Resources, Paths, savedParameters)
+            Office.V2013.Powerpoint.AssignedUnits.My.Component.Init.FinalTasks(Resources, Paths, savedParameters)
 
         Catch ex As TelbeFen.Common.Exceptions.WindowsApplicationException
             Tracehelp.FinTrace(Me.GetType.ToString, "Init")
@@ -199,16 +199,16 @@ Friend Class AU2x6205
         Tracehelp.DebutTrace(Me.GetType.ToString, "InitComplete")
         Try
 
-            Office.V2013.Powerpoint.My.Component.InitComplete.CommonTasks(presentation)
+            Office.V2013.Powerpoint.AssignedUnits.My.Component.InitComplete.CommonTasks(presentation)
             'Activer la diapositive
 
-            Office.V2013.Powerpoint.My.Component.InitComplete.ActiveSlide( _
+            Office.V2013.Powerpoint.AssignedUnits.My.Component.InitComplete.ActiveSlide( _
             Ppt.PpViewType.ppViewNormal, _
             3, _
             True)
 
             'Tagger la diapositive
-            Office.V2013.Powerpoint.My.Component.InitComplete.TagShapes(presentation, 3, False)
+            Office.V2013.Powerpoint.AssignedUnits.My.Component.InitComplete.TagShapes(presentation, 3, False)
             'Tag les designs masters
             shapeCount = tagHelper.TagDesignSM(presentation, 0)
             'Tag le SlideMaster de la diapositive 3
@@ -218,10 +218,10 @@ Friend Class AU2x6205
 
 
             'Save the Powerpoint
-            Office.V2013.Powerpoint.My.Component.ApplicationManager.Application.CommandBars.ExecuteMso("FileSave")
+            Office.V2013.Powerpoint.AssignedUnits.My.Component.ApplicationManager.Application.CommandBars.ExecuteMso("FileSave")
 
             'TACHES FINALES
-            Dim state As ReadyState = Office.V2013.Powerpoint.My.Component.InitComplete.FinalTasks(Resources, Paths)
+            Dim state As ReadyState = Office.V2013.Powerpoint.AssignedUnits.My.Component.InitComplete.FinalTasks(Resources, Paths)
             If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return state
@@ -260,16 +260,16 @@ Friend Class AU2x6205
             'LES PRECONTROLES
 
             'Tâches Communes
-            Dim state As ReadyState = Office.V2013.Powerpoint.My.Component.PreTest.CommonTasks(Resources)
+            Dim state As ReadyState = Office.V2013.Powerpoint.AssignedUnits.My.Component.PreTest.CommonTasks(Resources)
             If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
             'Activation de winPowerPoint
-            Office.V2013.Powerpoint.My.Component.ApplicationManager.Activate(False)
+            Office.V2013.Powerpoint.AssignedUnits.My.Component.ApplicationManager.Activate(False)
             'Tâches Communes
-            state = Office.V2013.Powerpoint.My.Component.PreTest.GetPresentation(Resources, Paths, presentation, Resources.GetStringValue("File_DestinationName_1"))
+            state = Office.V2013.Powerpoint.AssignedUnits.My.Component.PreTest.GetPresentation(Resources, Paths, presentation, Resources.GetStringValue("File_DestinationName_1"))
             If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
@@ -277,19 +277,19 @@ Friend Class AU2x6205
 
             'LES TACHES COMMUNES
             'Y a t'il une presentation active ?
-            state = Office.V2013.Powerpoint.My.Component.PreTest.IsPresentationActive(Resources, presentation)
+            state = Office.V2013.Powerpoint.AssignedUnits.My.Component.PreTest.IsPresentationActive(Resources, presentation)
             If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
-            state = Office.V2013.Powerpoint.My.Component.PreTest.TagOk(Resources, presentation)
+            state = Office.V2013.Powerpoint.AssignedUnits.My.Component.PreTest.TagOk(Resources, presentation)
             If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
-            state = Office.V2013.Powerpoint.My.Component.PreTest.SlidesOk(Resources, presentation, 5)
+            state = Office.V2013.Powerpoint.AssignedUnits.My.Component.PreTest.SlidesOk(Resources, presentation, 5)
             If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
@@ -297,21 +297,21 @@ Friend Class AU2x6205
 
             'LES TACHES SPECIFIQUES A L'UNITE
             'Contrôle la présence du tag du shape
-            state = Office.V2013.Powerpoint.My.Component.PreTest.TagShapeOk(Resources, presentation, 3, "JALRALOR2", shapeStateJALRALOR2_3, False)
+            state = Office.V2013.Powerpoint.AssignedUnits.My.Component.PreTest.TagShapeOk(Resources, presentation, 3, "JALRALOR2", shapeStateJALRALOR2_3, False)
             If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
             'S'assure que le nombre de paragraphes est OK
-            state = Office.V2013.Powerpoint.My.Component.PreTest.IsNumberparagraphOK(Resources, presentation, 3, shapeStateJALRALOR2_3.ShapeIndex, savedParameters.NumberParagraph)
+            state = Office.V2013.Powerpoint.AssignedUnits.My.Component.PreTest.IsNumberparagraphOK(Resources, presentation, 3, shapeStateJALRALOR2_3.ShapeIndex, savedParameters.NumberParagraph)
             If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
             ' SlideMaster OK 
-            state = Office.V2013.Powerpoint.My.Component.PreTest.IsSlideMasterOK(Resources, presentation, shapeCount, 3, 5, customlayout, shapeLayout)
+            state = Office.V2013.Powerpoint.AssignedUnits.My.Component.PreTest.IsSlideMasterOK(Resources, presentation, shapeCount, 3, 5, customlayout, shapeLayout)
             If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
@@ -325,7 +325,7 @@ Friend Class AU2x6205
             End If
 
             'LES TACHES FINALES
-            state = Office.V2013.Powerpoint.My.Component.PreTest.FinalTasks(Resources)
+            state = Office.V2013.Powerpoint.AssignedUnits.My.Component.PreTest.FinalTasks(Resources)
             If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
@@ -436,23 +436,23 @@ Friend Class AU2x6205
             ' ------------------------------------------------ LES TACHES COMMUNES
             ' ------------------------------------------------ Sauvegarde du fichier de reponse
             ' ------------------------------------------------ Copie du fichier de reponse/evalue dans le dossier de l'evalue
-            Dim state As ReadyState = Office.V2013.Powerpoint.My.Component.TestComplete.CommonTasks(Resources)
+            Dim state As ReadyState = Office.V2013.Powerpoint.AssignedUnits.My.Component.TestComplete.CommonTasks(Resources)
 
             ' When CommonTasks is not Ok, only HtmlWarning closes the open files. Every non-Ok
             ' state still restores the application parameters before returning, but not the
             ' presentation parameters.
             If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
-                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.HtmlWarning Then
+                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     'Fermer le document source pour libérer le fichier 'response'
-                    state = Office.V2013.Powerpoint.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
+                    state = Office.V2013.Powerpoint.AssignedUnits.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return state
                     End If
                 End If
                 'Restauration de l'environnement utilisateur
-                Office.V2013.Powerpoint.My.Component.TestComplete.RestoreParamApplication(savedParameters)
+                Office.V2013.Powerpoint.AssignedUnits.My.Component.TestComplete.RestoreParamApplication(savedParameters)
 
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return state
@@ -460,28 +460,28 @@ Friend Class AU2x6205
 
             'Restauration env utilisateur
             '------------------------------------------------- Restauration des paramètres presentation
-            Office.V2013.Powerpoint.My.Component.TestComplete.RestoreParamPresentation(savedParameters)
+            Office.V2013.Powerpoint.AssignedUnits.My.Component.TestComplete.RestoreParamPresentation(savedParameters)
             ' --------------------------------------------- Fermer le document source pour libérer le fichier 'response'
-            Office.V2013.Powerpoint.My.Component.TestComplete.CloseWorkingFile(Resources, 1)
+            Office.V2013.Powerpoint.AssignedUnits.My.Component.TestComplete.CloseWorkingFile(Resources, 1)
             ' Only this close is checked. CloseWorkingFile's result is not inspected.
-            state = Office.V2013.Powerpoint.My.Component.TestComplete.CloseOtherFiles(Resources)
+            state = Office.V2013.Powerpoint.AssignedUnits.My.Component.TestComplete.CloseOtherFiles(Resources)
             If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return state
             End If
             '------------------------------------------------ Restauration des paramètres application
-            Office.V2013.Powerpoint.My.Component.TestComplete.RestoreParamApplication(savedParameters)
+            Office.V2013.Powerpoint.AssignedUnits.My.Component.TestComplete.RestoreParamApplication(savedParameters)
 
             'LES TACHES SPECIFIQUES A L'UNITE
-            state = Office.V2013.Powerpoint.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Me.Resources)
+            state = Office.V2013.Powerpoint.AssignedUnits.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Me.Resources)
             If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return state
             End If
 
             ' Runs after every folder has been closed, just before the final tasks.
-            Office.V2013.Powerpoint.My.Component.TestComplete.QuitAppForHiddenPresentation()
-            state = Office.V2013.Powerpoint.My.Component.TestComplete.FinalTasks(Resources, Paths)
+            Office.V2013.Powerpoint.AssignedUnits.My.Component.TestComplete.QuitAppForHiddenPresentation()
+            state = Office.V2013.Powerpoint.AssignedUnits.My.Component.TestComplete.FinalTasks(Resources, Paths)
             If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return state

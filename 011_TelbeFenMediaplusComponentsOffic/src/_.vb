@@ -56,14 +56,14 @@ AU2x6602 : Inherits AssignedUnitModel
 
             ' Each check returns its own non-Ready state unchanged, so the caller sees which
             ' check failed. The install check runs before the dialog check.
-            If preInitState.ReadyState <> AU.ReadyState.EnuReadyState.Ready Then
+            If preInitState.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return preInitState
             End If
 
             preInitState = My.Component.PreInit.IsDialogBoxClosed(Me.Resources)
 
-            If preInitState.ReadyState <> AU.ReadyState.EnuReadyState.Ready Then
+            If preInitState.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return preInitState
             End If
@@ -77,7 +77,7 @@ AU2x6602 : Inherits AssignedUnitModel
             ' userParameters is only set if the checks above passed. An early return leaves it
             ' Nothing for Init and TestComplete.
             preInitState = My.Component.PreInit.FinalTasks(Me.Resources)
-            If preInitState.ReadyState <> AU.ReadyState.EnuReadyState.Ready Then
+            If preInitState.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return preInitState
             End If
@@ -119,7 +119,7 @@ AU2x6602 : Inherits AssignedUnitModel
             Dim initState As AU.ReadyState
             initState = My.Component.Init.CommonTasks(Me.Resources, Me.Paths)
 
-            If initState.ReadyState <> AU.ReadyState.EnuReadyState.Ready Then
+            If initState.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Init")
                 Return initState
             End If
@@ -204,7 +204,7 @@ AU2x6602 : Inherits AssignedUnitModel
 
             Dim initTestCompleteState As AU.ReadyState
             initTestCompleteState = My.Component.InitComplete.FinalTasks(Me.Resources, Me.Paths)
-            If initTestCompleteState.ReadyState <> AU.ReadyState.EnuReadyState.Ready Then
+            If initTestCompleteState.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return initTestCompleteState
             End If
@@ -236,7 +236,7 @@ AU2x6602 : Inherits AssignedUnitModel
             Dim preTestState As AU.ReadyState
             preTestState = My.Component.PreTest.CommonTasks(Resources)
 
-            If preTestState.ReadyState <> AU.ReadyState.EnuReadyState.Ready Then
+            If preTestState.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return preTestState
             End If
@@ -246,7 +246,7 @@ AU2x6602 : Inherits AssignedUnitModel
 
             ' PowerPoint is brought forward between the common and final pre-test tasks.
             preTestState = My.Component.PreTest.FinalTasks(Resources)
-            If preTestState.ReadyState <> AU.ReadyState.EnuReadyState.Ready Then
+            If preTestState.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return preTestState
             End If
@@ -302,7 +302,7 @@ AU2x6602 : Inherits AssignedUnitModel
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_A")
                 ' Both failure branches return Ready with score 0, so a wrong answer is a
                 ' normal outcome and not an error.
-                Return New AU.ReadyState(AU.ReadyState.EnuReadyState.Ready)
+                Return New AU.ReadyState(AU.ReadyState.EnuReadyState.Ok)
             End If
 
             For Each p As MSO.Presentation In listPresentation
@@ -333,7 +333,7 @@ AU2x6602 : Inherits AssignedUnitModel
                 result.Score = 0
                 result.Message = CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_A")
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_A")
-                Return New AU.ReadyState(AU.ReadyState.EnuReadyState.Ready)
+                Return New AU.ReadyState(AU.ReadyState.EnuReadyState.Ok)
             Else
                 ' Full score only when one new, unsaved presentation matches both the album
                 ' name and the title text.
@@ -352,7 +352,7 @@ AU2x6602 : Inherits AssignedUnitModel
         End Try
 
         Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
-        Return New AU.ReadyState(AU.ReadyState.EnuReadyState.Ready)
+        Return New AU.ReadyState(AU.ReadyState.EnuReadyState.Ok)
     End Function
 #End Region
 
@@ -365,14 +365,14 @@ AU2x6602 : Inherits AssignedUnitModel
 
             Dim testCompleteState As AU.ReadyState = My.Component.TestComplete.CommonTasks(Resources)
 
-            If testCompleteState.ReadyState <> AU.ReadyState.EnuReadyState.Ready Then
-                If testCompleteState.ReadyState = AU.ReadyState.EnuReadyState.Cancel Then
+            If testCompleteState.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then
+                If testCompleteState.ReadyState = AU.ReadyState.EnuReadyState.Ko Then
                     ' Only a Cancel state closes the files in the working folders. Any other
                     ' non-Ready state goes straight to restoring the application settings. If
                     ' closing fails, the method returns before that restore.
                     testCompleteState =
                         My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.SourceFilePath, Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-                    If testCompleteState.ReadyState <> AU.ReadyState.EnuReadyState.Ready Then
+                    If testCompleteState.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return testCompleteState
                     End If
@@ -390,7 +390,7 @@ AU2x6602 : Inherits AssignedUnitModel
                 ' list.
                 My.Component.TestComplete.CloseNewFilesCreated(Me.listPresentationBeforePoint, Me.Paths.SourceFilePath)
                 testCompleteState = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-                If testCompleteState.ReadyState <> AU.ReadyState.EnuReadyState.Ready Then
+                If testCompleteState.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then
                     Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                     Return testCompleteState
                 End If
@@ -400,7 +400,7 @@ AU2x6602 : Inherits AssignedUnitModel
                     My.Component.TestComplete.CloseAllFilesInJalralorFolders(
                         Me.Paths.SourceFilePath, Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
 
-                If testCompleteState.ReadyState <> AU.ReadyState.EnuReadyState.Ready Then
+                If testCompleteState.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then
                     Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                     Return testCompleteState
                 End If
@@ -410,7 +410,7 @@ AU2x6602 : Inherits AssignedUnitModel
 
                 ' Runs only after the application quit step above.
                 testCompleteState = My.Component.TestComplete.FinalTasks(Resources, Paths)
-                If testCompleteState.ReadyState <> AU.ReadyState.EnuReadyState.Ready Then
+                If testCompleteState.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then
                     Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                     Return testCompleteState
                 End If

@@ -44,7 +44,7 @@ Friend Class _AUModel
             ' Returning here skips the setup and the settings save, so nothing is copied or
             ' recorded while a dialog box is still open.
             oReadyState = My.Component.PreInit.IsDialogBoxClosed(Resources)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return oReadyState
             End If
             My.Component.PreInit.CommonTasks(Resources.ApplicationProcessName, Resources, Paths, Nothing)
@@ -146,28 +146,28 @@ Friend Class _AUModel
             ' earlier ones pass, and those after the lookup rely on the presentation it
             ' provides.
             Dim oReadyState As ReadyState = My.Component.PreTest.CommonTasks(Resources)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return oReadyState
             End If
             My.Component.ApplicationManager.Activate(False)
             oReadyState = My.Component.PreTest.GetPresentation(Resources, Paths, presentation, Resources.GetStringValue("File_DestinationName_1"))
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return oReadyState
             End If
             oReadyState = My.Component.PreTest.IsPresentationActive(Resources, presentation)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return oReadyState
             End If
             oReadyState = My.Component.PreTest.TagOk(Resources, presentation)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return oReadyState
             End If
             oReadyState = My.Component.PreTest.SlidesOk(Resources, presentation, 3)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return oReadyState
             End If
@@ -206,7 +206,7 @@ Friend Class _AUModel
         End Try
         Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
         ' Returns Ready directly rather than calling the base Test.
-        Return New ReadyState(ReadyState.EnuReadyState.Ready)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As ReadyState
@@ -216,21 +216,21 @@ Friend Class _AUModel
             ' close files, then application settings, then whatever is left in the working and
             ' template folders. A non-Ready return skips every later restore step.
             Dim oReadyState As ReadyState = My.Component.TestComplete.CommonTasks(Resources)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return oReadyState
             End If
             My.Component.TestComplete.RestoreParamPresentation(userParameters)
             My.Component.TestComplete.CloseWorkingFile(Resources, 1)
             oReadyState = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return oReadyState
             End If
             ' Restores the values saved in PreInit, after the presentations have been closed.
             My.Component.TestComplete.RestoreParamApplication(userParameters)
             oReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return oReadyState
             End If

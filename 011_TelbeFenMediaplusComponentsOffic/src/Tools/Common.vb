@@ -77,7 +77,7 @@ Public Class Common
         ' posait un problème récurrent de suppression de dossier.
         ' le dossier MESDIR constitué de 2 niveau de dossiers "MESDIR\MESDIR" posait problème au niveau de la suppression du deuxième niveau de dossier "MESDIR".
         'La ligne de code introduite corrige le problème en s'assurant que le répertoire à supprimer ne soit pas en score-pattern mais bien en MESDIR pur et dur
-        Dim diInfo As New System.IO.DirectoryInfo(paths.Item(resources))
+        Dim diInfo As New System.IO.DirectoryInfo(paths.WorkingFolder(resources))
         ' Each subfolder has its own Try, so a failed delete skips only that folder.
         For Each d As System.IO.DirectoryInfo In diInfo.GetDirectories
             Try
@@ -120,7 +120,7 @@ Public Class Common
     Public Function FindText(ByVal textRange As Microsoft.Office.Interop.PowerPoint.TextRange, ByVal textToFind As String, Optional ByVal twoWords As Boolean = False) As Integer
         Dim count As Integer = 0
         Dim index As Integer
-        DebutTrace(Me.GetType().ToString(), "FindText")
+        Tools.Tracehelp.DebutTrace(Me.GetType().ToString(), "FindText")
         Try
             If twoWords Then
                 ' Stops one word early so that Words(index + 1) stays in range. The two words are
@@ -141,16 +141,16 @@ Public Class Common
                 Next
             End If
             ' Return count
-            FinTrace(Me.GetType().ToString, "FindText", "Retour : " & count)
+            Tools.Tracehelp.FinTrace(Me.GetType().ToString, "FindText", "Retour : " & count)
             Return count
         Catch wEx As TelbeFen.Common.Exceptions.WindowsApplicationException
-            FinTrace(Me.GetType().ToString, "FindText")
+            Tools.Tracehelp.FinTrace(Me.GetType().ToString, "FindText")
             Throw
         Catch ex As Exception
             Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du FindText_1 de la classe : " & Me.GetType().ToString, ex)
             newEx.ErrorNumber = enuExceptionNumber.Common_FindText_1_Error
             Trace.TraceError("Error : " & newEx.ToString)
-            FinTrace(Me.GetType().ToString, "FindText")
+            Tools.Tracehelp.FinTrace(Me.GetType().ToString, "FindText")
             Throw newEx
         End Try
     End Function
@@ -161,7 +161,7 @@ Public Class Common
     Public Function FindText(ByVal textRange As Microsoft.Office.Core.TextRange2, ByVal textToFind As String, Optional ByVal hasTwoWords As Boolean = False) As Integer
         Dim count As Integer = 0
         Dim index As Integer
-        DebutTrace(Me.GetType().ToString(), "FindText")
+        Tools.Tracehelp.DebutTrace(Me.GetType().ToString(), "FindText")
         Try
             If hasTwoWords Then
                 For index = 1 To textRange.Words().Count - 1
@@ -179,16 +179,16 @@ Public Class Common
                 Next
             End If
             ' Return count
-            FinTrace(Me.GetType().ToString, "FindText", "Retour :" & count)
+            Tools.Tracehelp.FinTrace(Me.GetType().ToString, "FindText", "Retour :" & count)
             Return count
         Catch wEx As TelbeFen.Common.Exceptions.WindowsApplicationException
-            FinTrace(Me.GetType().ToString, "FindText")
+            Tools.Tracehelp.FinTrace(Me.GetType().ToString, "FindText")
             Throw
         Catch ex As Exception
             Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du FindText_2 de la classe : " & Me.GetType().ToString, ex)
             newEx.ErrorNumber = enuExceptionNumber.Common_FindText_2_Error
             Trace.TraceError("Error : " & newEx.ToString)
-            FinTrace(Me.GetType().ToString, "FindText")
+            Tools.Tracehelp.FinTrace(Me.GetType().ToString, "FindText")
             Throw newEx
         End Try
     End Function
@@ -202,7 +202,7 @@ Public Class Common
         Dim indexFor As Integer = 0
         Dim sWords As String
         Dim count As Integer = 0
-        DebutTrace(Me.GetType().ToString(), "FindText")
+        Tools.Tracehelp.DebutTrace(Me.GetType().ToString(), "FindText")
         Try
             ' Windows start from word 1 up to the second-to-last word. A range with fewer than two
             ' words returns 0.
@@ -225,10 +225,10 @@ Public Class Common
                 End If
             Next
             ' Return count
-            FinTrace(Me.GetType().ToString, "FindText", "Retour :" & count)
+            Tools.Tracehelp.FinTrace(Me.GetType().ToString, "FindText", "Retour :" & count)
             Return count
         Catch wEx As TelbeFen.Common.Exceptions.WindowsApplicationException
-            FinTrace(Me.GetType().ToString, "FindText")
+            Tools.Tracehelp.FinTrace(Me.GetType().ToString, "FindText")
             Throw
         Catch ex As Exception
             ' This shares the FindText_2 error number and message, so the number alone does not
@@ -236,7 +236,7 @@ Public Class Common
             Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du FindText_2 de la classe : " & Me.GetType().ToString, ex)
             newEx.ErrorNumber = enuExceptionNumber.Common_FindText_2_Error
             Trace.TraceError("Error : " & newEx.ToString)
-            FinTrace(Me.GetType().ToString, "FindText")
+            Tools.Tracehelp.FinTrace(Me.GetType().ToString, "FindText")
             Throw newEx
         End Try
     End Function
@@ -251,7 +251,7 @@ Public Class Common
     Public Function GetTextPosition(ByVal textRange As Microsoft.Office.Interop.PowerPoint.TextRange, ByVal textFind As String, ByVal startIndex As Integer) As Integer
         Dim index As Integer
         Dim localStart As Integer = 0
-        DebutTrace(Me.GetType().ToString(), "GetTextPosition")
+        Tools.Tracehelp.DebutTrace(Me.GetType().ToString(), "GetTextPosition")
         Try
             If startIndex <= textRange.Words().Count Then
                 For index = startIndex To textRange.Words().Count
@@ -268,16 +268,16 @@ Public Class Common
             Else
                 localStart = 0
             End If
-            FinTrace(Me.GetType().ToString, "GetTextPosition", "Retour : " & localStart)
+            Tools.Tracehelp.FinTrace(Me.GetType().ToString, "GetTextPosition", "Retour : " & localStart)
             Return localStart
         Catch wEx As TelbeFen.Common.Exceptions.WindowsApplicationException
-            FinTrace(Me.GetType().ToString, "GetTextPosition")
+            Tools.Tracehelp.FinTrace(Me.GetType().ToString, "GetTextPosition")
             Throw
         Catch ex As Exception
             Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du GetTextPosition_1 de la classe : " & Me.GetType().ToString, ex)
             newEx.ErrorNumber = enuExceptionNumber.Common_GetTextPosition_1_Error
             Trace.TraceError("Error : " & newEx.ToString)
-            FinTrace(Me.GetType().ToString, "GetTextPosition")
+            Tools.Tracehelp.FinTrace(Me.GetType().ToString, "GetTextPosition")
             Throw newEx
         End Try
     End Function
@@ -287,7 +287,7 @@ Public Class Common
     Public Function GetTextPosition(ByVal textRange As Microsoft.Office.Core.TextRange2, ByVal textFind As String, ByVal indexStart As Integer) As Integer
         Dim index As Integer
         Dim localStart As Integer = 0
-        DebutTrace(Me.GetType().ToString(), "GetTextPosition")
+        Tools.Tracehelp.DebutTrace(Me.GetType().ToString(), "GetTextPosition")
         Try
             If indexStart <= textRange.Words().Count Then
                 For index = indexStart To textRange.Words().Count
@@ -302,16 +302,16 @@ Public Class Common
             Else
                 localStart = 0
             End If
-            FinTrace(Me.GetType().ToString, "GetTextPosition", "Retour : " & localStart)
+            Tools.Tracehelp.FinTrace(Me.GetType().ToString, "GetTextPosition", "Retour : " & localStart)
             Return localStart
         Catch wEx As TelbeFen.Common.Exceptions.WindowsApplicationException
-            FinTrace(Me.GetType().ToString, "GetTextPosition")
+            Tools.Tracehelp.FinTrace(Me.GetType().ToString, "GetTextPosition")
             Throw
         Catch ex As Exception
             Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du GetTextPosition_2 de la classe : " & Me.GetType().ToString, ex)
             newEx.ErrorNumber = enuExceptionNumber.Common_GetTextPosition_2_Error
             Trace.TraceError("Error : " & newEx.ToString)
-            FinTrace(Me.GetType().ToString, "GetTextPosition")
+            Tools.Tracehelp.FinTrace(Me.GetType().ToString, "GetTextPosition")
             Throw newEx
         End Try
     End Function
@@ -323,7 +323,7 @@ Public Class Common
     Public Function GetTextPosition(ByVal textRange As Microsoft.Office.Core.TextRange2, ByVal indexParagraph As Integer, ByVal textFind As String, ByVal indexStart As Integer) As Integer
         Dim index As Integer
         Dim localStart As Integer = 0
-        DebutTrace(Me.GetType().ToString(), "GetTextPosition")
+        Tools.Tracehelp.DebutTrace(Me.GetType().ToString(), "GetTextPosition")
         Try
             If indexStart <= textRange.Paragraphs(indexParagraph).Words().Count Then
                 For index = indexStart To textRange.Paragraphs(indexParagraph).Words().Count
@@ -338,16 +338,16 @@ Public Class Common
             Else
                 localStart = 0
             End If
-            FinTrace(Me.GetType().ToString, "GetTextPosition", "Retour : " & localStart)
+            Tools.Tracehelp.FinTrace(Me.GetType().ToString, "GetTextPosition", "Retour : " & localStart)
             Return localStart
         Catch wEx As TelbeFen.Common.Exceptions.WindowsApplicationException
-            FinTrace(Me.GetType().ToString, "GetTextPosition")
+            Tools.Tracehelp.FinTrace(Me.GetType().ToString, "GetTextPosition")
             Throw
         Catch ex As Exception
             Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du GetTextPosition_2 de la classe : " & Me.GetType().ToString, ex)
             newEx.ErrorNumber = enuExceptionNumber.Common_GetTextPosition_2_Error
             Trace.TraceError("Error : " & newEx.ToString)
-            FinTrace(Me.GetType().ToString, "GetTextPosition")
+            Tools.Tracehelp.FinTrace(Me.GetType().ToString, "GetTextPosition")
             Throw newEx
         End Try
     End Function
@@ -362,7 +362,7 @@ Public Class Common
     Public Function GetMasterCustomLayout(ByVal dispositionName As String, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation, Optional ByVal numMaster As Integer = 1) As Microsoft.Office.Interop.PowerPoint.CustomLayout
         Dim index As Integer
         Dim oMasterLayout As Microsoft.Office.Interop.PowerPoint.CustomLayout = Nothing
-        DebutTrace(Me.GetType().ToString(), "GetMasterCustomLayout")
+        Tools.Tracehelp.DebutTrace(Me.GetType().ToString(), "GetMasterCustomLayout")
 
         Try
             ' Designs(numMaster) is read again on each access. An out-of-range numMaster surfaces
@@ -373,16 +373,16 @@ Public Class Common
                     Exit For
                 End If
             Next
-            FinTrace(Me.GetType().ToString, "GetMasterCustomLayout", "oMasterLayout")
+            Tools.Tracehelp.FinTrace(Me.GetType().ToString, "GetMasterCustomLayout", "oMasterLayout")
             Return oMasterLayout
         Catch ex As TelbeFen.Common.Exceptions.WindowsApplicationException
-            FinTrace(Me.GetType().ToString, "GetMasterCustomLayout")
+            Tools.Tracehelp.FinTrace(Me.GetType().ToString, "GetMasterCustomLayout")
             Throw
         Catch ex As Exception
             Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du GetMasterCustomLayout de la classe : " & Me.GetType().ToString, ex)
             newEx.ErrorNumber = enuExceptionNumber.Common_GetMasterCustomLayout_Error
             Trace.TraceError("Error : " & newEx.ToString)
-            FinTrace(Me.GetType().ToString, "GetMasterCustomLayout")
+            Tools.Tracehelp.FinTrace(Me.GetType().ToString, "GetMasterCustomLayout")
             Throw newEx
         End Try
     End Function
@@ -403,7 +403,7 @@ Public Class Common
         Dim bTag As Boolean = False
         Dim count As Integer = 0
         Dim shapeIndex As Integer = 0
-        DebutTrace(Me.GetType().ToString(), "GetGraphCount")
+        Tools.Tracehelp.DebutTrace(Me.GetType().ToString(), "GetGraphCount")
         Try
             If slideNumber = -1 Then
                 For slideIndex = 1 To presentation.Slides.Count
@@ -469,16 +469,16 @@ Public Class Common
                     End If
                 Next
             End If
-            FinTrace(Me.GetType().ToString, "GetGraphCount", "oList")
+            Tools.Tracehelp.FinTrace(Me.GetType().ToString, "GetGraphCount", "oList")
             Return bResult
         Catch wEx As TelbeFen.Common.Exceptions.WindowsApplicationException
-            FinTrace(Me.GetType().ToString, "GetGraphCount")
+            Tools.Tracehelp.FinTrace(Me.GetType().ToString, "GetGraphCount")
             Throw
         Catch ex As Exception
             Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la fonction GetGraphCount", ex)
             newEx.ErrorNumber = enuExceptionNumber.Common_GetGraphCount_Error
             Trace.TraceError("Error : " & newEx.ToString)
-            FinTrace(Me.GetType().ToString, "GetGraphCount")
+            Tools.Tracehelp.FinTrace(Me.GetType().ToString, "GetGraphCount")
             Throw newEx
         End Try
     End Function
@@ -498,7 +498,7 @@ Public Class Common
         Dim bTag As Boolean = False
         Dim count As Integer = 0
         Dim shapeIndex As Integer = 0
-        DebutTrace(Me.GetType().ToString(), "GetTableCount")
+        Tools.Tracehelp.DebutTrace(Me.GetType().ToString(), "GetTableCount")
         Try
             If SlideNumber = -1 Then
                 For slideIndex = 1 To presentation.Slides.Count
@@ -551,10 +551,10 @@ Public Class Common
                     End If
                 Next
             End If
-            FinTrace(Me.GetType().ToString, "GetTableCount", "oList")
+            Tools.Tracehelp.FinTrace(Me.GetType().ToString, "GetTableCount", "oList")
             Return bResult
         Catch wEx As TelbeFen.Common.Exceptions.WindowsApplicationException
-            FinTrace(Me.GetType().ToString, "GetTableCount")
+            Tools.Tracehelp.FinTrace(Me.GetType().ToString, "GetTableCount")
             Throw
         Catch ex As Exception
             Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la fonction GetTableCount", ex)
@@ -562,7 +562,7 @@ Public Class Common
             ' failures apart.
             newEx.ErrorNumber = enuExceptionNumber.Common_GetGraphCount_Error
             Trace.TraceError("Error : " & newEx.ToString)
-            FinTrace(Me.GetType().ToString, "GetTableCount")
+            Tools.Tracehelp.FinTrace(Me.GetType().ToString, "GetTableCount")
             Throw newEx
         End Try
     End Function
@@ -582,7 +582,7 @@ Public Class Common
         Dim bTag As Boolean = False
         Dim count As Integer = 0
         Dim shapeIndex As Integer = 0
-        DebutTrace(Me.GetType().ToString(), "GetSmartArtCount")
+        Tools.Tracehelp.DebutTrace(Me.GetType().ToString(), "GetSmartArtCount")
         Try
             If SlideNumber = -1 Then
                 For slideIndex = 1 To presentation.Slides.Count
@@ -637,17 +637,17 @@ Public Class Common
                     End If
                 Next
             End If
-            FinTrace(Me.GetType().ToString, "GetSmartArtCount", "oList")
+            Tools.Tracehelp.FinTrace(Me.GetType().ToString, "GetSmartArtCount", "oList")
             Return bResult
         Catch wEx As TelbeFen.Common.Exceptions.WindowsApplicationException
-            FinTrace(Me.GetType().ToString, "GetSmartArtCount")
+            Tools.Tracehelp.FinTrace(Me.GetType().ToString, "GetSmartArtCount")
             Throw
         Catch ex As Exception
             Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la fonction GetSmartArtCount", ex)
             ' SmartArt also reuses the GetGraphCount error number.
             newEx.ErrorNumber = enuExceptionNumber.Common_GetGraphCount_Error
             Trace.TraceError("Error : " & newEx.ToString)
-            FinTrace(Me.GetType().ToString, "GetSmartArtCount")
+            Tools.Tracehelp.FinTrace(Me.GetType().ToString, "GetSmartArtCount")
             Throw newEx
         End Try
     End Function
@@ -660,23 +660,23 @@ Public Class Common
     ''' </summary>
     Public Function CountParagraphs(ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation, ByVal iSlide As Integer, ByVal iShape As Integer) As Integer
         Dim localStart As Integer = 0
-        DebutTrace(Me.GetType().ToString(), "CountParagraphs")
+        Tools.Tracehelp.DebutTrace(Me.GetType().ToString(), "CountParagraphs")
         Try
 
             localStart = presentation.Slides(iSlide).Shapes(iShape).TextFrame.TextRange.Paragraphs().Count
             If presentation.Slides(iSlide).Shapes(iShape).TextFrame.TextRange.Paragraphs(localStart).Text.EndsWith(vbCr) Then
                 localStart += 1
             End If
-            FinTrace(Me.GetType().ToString, "CountParagraphs", "Retour : " & localStart)
+            Tools.Tracehelp.FinTrace(Me.GetType().ToString, "CountParagraphs", "Retour : " & localStart)
             Return localStart
         Catch wEx As TelbeFen.Common.Exceptions.WindowsApplicationException
-            FinTrace(Me.GetType().ToString, "CountParagraphs")
+            Tools.Tracehelp.FinTrace(Me.GetType().ToString, "CountParagraphs")
             Throw
         Catch ex As Exception
             Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du GetTextPosition_2 de la classe : " & Me.GetType().ToString, ex)
             newEx.ErrorNumber = enuExceptionNumber.Common_CountParagraphs_Error
             Trace.TraceError("Error : " & newEx.ToString)
-            FinTrace(Me.GetType().ToString, "CountParagraphs")
+            Tools.Tracehelp.FinTrace(Me.GetType().ToString, "CountParagraphs")
             Throw newEx
         End Try
     End Function

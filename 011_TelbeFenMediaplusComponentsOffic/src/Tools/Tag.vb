@@ -154,11 +154,11 @@ Namespace Tools
                         TagTree(shape.GroupItems(s), currentAscendant, Level + 1)
                     End If
                 Next
-            Catch oEx As jalralor.editions.common.exceptions.WindowsApplicationException
+            Catch oEx As TelbeFen.Common.Exceptions.WindowsApplicationException
                 Tracehelp.FinTrace(Me.GetType.ToString, "TagTree")
                 Throw
             Catch ex As Exception
-                Dim WinEx As jalralor.editions.common.exceptions.WindowsApplicationException = New jalralor.editions.common.exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
+                Dim WinEx As TelbeFen.Common.Exceptions.WindowsApplicationException = New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
                 WinEx.ErrorNumber = enuExceptionNumber.Tag_TagTree_Error
                 Trace.TraceError("Error : " & WinEx.ToString)
                 Tracehelp.FinTrace(Me.GetType.ToString, "TagTree")
@@ -193,11 +193,11 @@ Namespace Tools
                     Next
                 End If
 
-            Catch oEx As jalralor.editions.common.exceptions.WindowsApplicationException
+            Catch oEx As TelbeFen.Common.Exceptions.WindowsApplicationException
                 Tracehelp.FinTrace(Me.GetType.ToString, "TagDesignSM")
                 Throw
             Catch ex As Exception
-                Dim WinEx As jalralor.editions.common.exceptions.WindowsApplicationException = New jalralor.editions.common.exceptions.WindowsApplicationException("Une erreur est survenue durant la vérification de la fonction TagDesignSM de la classe : " & Me.GetType.ToString, ex)
+                Dim WinEx As TelbeFen.Common.Exceptions.WindowsApplicationException = New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la vérification de la fonction TagDesignSM de la classe : " & Me.GetType.ToString, ex)
                 WinEx.ErrorNumber = enuExceptionNumber.Tag_TagDesignSM_Error
                 Trace.TraceError("Error : " & WinEx.ToString)
                 Tracehelp.FinTrace(Me.GetType.ToString, "TagDesignSM")
@@ -284,11 +284,11 @@ Namespace Tools
                     presentation.HandoutMaster.Shapes(s).Tags.Add("Identite", "JALRALOR" & s)
                 Next
 
-            Catch oEx As jalralor.editions.common.exceptions.WindowsApplicationException
+            Catch oEx As TelbeFen.Common.Exceptions.WindowsApplicationException
                 Tracehelp.FinTrace(Me.GetType.ToString, "TagHandoutMaster")
                 Throw
             Catch ex As Exception
-                Dim WinEx As jalralor.editions.common.exceptions.WindowsApplicationException = New jalralor.editions.common.exceptions.WindowsApplicationException("Une erreur est survenue durant la vérification de la fonction TagHandoutMaster de la classe : " & Me.GetType.ToString, ex)
+                Dim WinEx As TelbeFen.Common.Exceptions.WindowsApplicationException = New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la vérification de la fonction TagHandoutMaster de la classe : " & Me.GetType.ToString, ex)
                 WinEx.ErrorNumber = enuExceptionNumber.Tag_TagHandoutMaster_Error
                 Trace.TraceError("Error : " & WinEx.ToString)
                 Tracehelp.FinTrace(Me.GetType.ToString, "TagHandoutMaster")
@@ -308,7 +308,7 @@ Namespace Tools
                     Try
                         ' Slides whose tag read raises ArgumentOutOfRangeException are skipped
                         ' rather than failing the count.
-                        If presentation.Slides(i).Tags("Identite").Substring(0, 3) = "JALRALOR" Then
+                        If presentation.Slides(i).Tags("Identite").Substring(0, 8) = "JALRALOR" Then
                             iCount += 1
                         End If
                     Catch ex As ArgumentOutOfRangeException
@@ -319,11 +319,11 @@ Namespace Tools
 
                 Tracehelp.FinTrace(Me.GetType.ToString, "CountTag", "iCount")
                 Return iCount
-            Catch oEx As jalralor.editions.common.exceptions.WindowsApplicationException
+            Catch oEx As TelbeFen.Common.Exceptions.WindowsApplicationException
                 Tracehelp.FinTrace(Me.GetType.ToString, "CountTag")
                 Throw
             Catch ex As Exception
-                Dim WinEx As jalralor.editions.common.exceptions.WindowsApplicationException = New jalralor.editions.common.exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de vérification de la fonction CountTag du point : " & Me.GetType.ToString, ex)
+                Dim WinEx As TelbeFen.Common.Exceptions.WindowsApplicationException = New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de vérification de la fonction CountTag du point : " & Me.GetType.ToString, ex)
                 WinEx.ErrorNumber = enuExceptionNumber.Tag_CountTag_Error
                 Trace.TraceError("Error : " & WinEx.ToString)
                 Tracehelp.FinTrace(Me.GetType.ToString, "CountTag")
@@ -364,7 +364,7 @@ Namespace Tools
                     ' tagged slides are found than expected.
                     For v As Integer = 1 To initialSlideCount
                         Try
-                            If presentation.Slides(v).Tags("Identite").Substring(0, 3) = "JALRALOR" Then
+                            If presentation.Slides(v).Tags("Identite").Substring(0, 8) = "JALRALOR" Then
                                 startSlideCount -= 1
                             End If
                         Catch ex As ArgumentOutOfRangeException
@@ -418,11 +418,11 @@ Namespace Tools
                 ' Try still runs on this path.
                 CheckPresentationSlides = oSlideState
 
-            Catch oEx As jalralor.editions.common.exceptions.WindowsApplicationException
+            Catch oEx As TelbeFen.Common.Exceptions.WindowsApplicationException
                 Tracehelp.FinTrace(Me.GetType.ToString, "CheckPresentationSlides")
                 Throw
             Catch ex As Exception
-                Dim WinEx As jalralor.editions.common.exceptions.WindowsApplicationException = New jalralor.editions.common.exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
+                Dim WinEx As TelbeFen.Common.Exceptions.WindowsApplicationException = New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
                 WinEx.ErrorNumber = enuExceptionNumber.Tag_CheckPresentationSlides_Error
                 Trace.TraceError("Error : " & WinEx.ToString)
                 Tracehelp.FinTrace(Me.GetType.ToString, "CheckPresentationSlides")
@@ -864,11 +864,11 @@ Namespace Tools
                 Trace.TraceInformation("Retour ShapeFound : False")
                 Tracehelp.FinTrace(Me.GetType.ToString, "FindShape", "oReturn")
                 Return ret
-            Catch oEx As jalralor.editions.common.exceptions.WindowsApplicationException
+            Catch oEx As TelbeFen.Common.Exceptions.WindowsApplicationException
                 Tracehelp.FinTrace(Me.GetType.ToString, "FindShape")
                 Throw
             Catch ex As Exception
-                Dim winEx As jalralor.editions.common.exceptions.WindowsApplicationException = New jalralor.editions.common.exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
+                Dim winEx As TelbeFen.Common.Exceptions.WindowsApplicationException = New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
                 winEx.ErrorNumber = enuExceptionNumber.Tag_FindShape_Error
                 Trace.TraceError("Error : " & winEx.ToString)
                 Tracehelp.FinTrace(Me.GetType.ToString, "FindShape")
@@ -921,7 +921,7 @@ Namespace Tools
                     Try
                         ' Only the first shape of each layout is read, matching how
                         ' TagDesignLayoutSM tags layouts.
-                        If master.SlideMaster.CustomLayouts(v).Shapes(1).Tags("Identite").Substring(0, 3) = "JALRALOR" Then
+                        If master.SlideMaster.CustomLayouts(v).Shapes(1).Tags("Identite").Substring(0, 8) = "JALRALOR" Then
                             iCount += 1
                         End If
                     Catch ex As ArgumentOutOfRangeException

@@ -8,9 +8,18 @@ Imports Microsoft.Office.Core
 Namespace Global.Microsoft.Office.Interop.PowerPoint
 
     ''' <summary>PowerPoint: its presentations, windows and slide shows, and the process it runs in.</summary>
+    ''' <summary>The application's interface, as the interop assembly names it.</summary>
+    Public Interface _Application
+        ReadOnly Property Presentations As Presentations
+        ReadOnly Property ActivePresentation As Presentation
+        ReadOnly Property ActiveWindow As DocumentWindow
+        ReadOnly Property CommandBars As CommandBars
+        Sub Activate()
+    End Interface
+
     Public Class Application
         Inherits Node
-        Implements ICommandBarsOwner
+        Implements ICommandBarsOwner, _Application
 
         Private Shared ReadOnly pioRunning As New List(Of Application)
         Private ReadOnly pioVersion As String
@@ -143,14 +152,14 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
             End Set
         End Property
 
-        Public ReadOnly Property Presentations As Presentations
+        Public ReadOnly Property Presentations As Presentations Implements _Application.Presentations
             Get
                 Return New Presentations(Me)
             End Get
         End Property
 
         ''' <summary>The presentation of the active window; an error when none is open, as PowerPoint answers.</summary>
-        Public ReadOnly Property ActivePresentation As Presentation
+        Public ReadOnly Property ActivePresentation As Presentation Implements _Application.ActivePresentation
             Get
                 If pioActive Is Nothing OrElse Not Children("Presentations").Contains(pioActive) Then
                     Dim l = Children("Presentations")
@@ -161,7 +170,7 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
             End Get
         End Property
 
-        Public ReadOnly Property ActiveWindow As DocumentWindow
+        Public ReadOnly Property ActiveWindow As DocumentWindow Implements _Application.ActiveWindow
             Get
                 Dim w As DocumentWindows = ActivePresentation.Windows
                 If w.Count = 0 Then Throw New COMException("Application (unknown member) : Invalid request.  There is no currently active document window.")
@@ -182,7 +191,7 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
             End Get
         End Property
 
-        Public Sub Activate()
+        Public Sub Activate() Implements _Application.Activate
             Visible = MsoTriState.msoTrue
         End Sub
 
@@ -204,7 +213,7 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
 
 
         ''' <summary>The ribbon's commands: they act on this application (ICommandBarsOwner).</summary>
-        Public ReadOnly Property CommandBars As CommandBars
+        Public ReadOnly Property CommandBars As CommandBars Implements _Application.CommandBars
             Get
                 If pioCommandBars Is Nothing Then pioCommandBars = New CommandBars(Me)
                 Return pioCommandBars

@@ -282,4 +282,12 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
         msoAnimateTextByFirstLevel = 2
     End Enum
 
+    Public Enum PpTabStopType
+        ppTabStopMixed = -2
+        ppTabStopLeft = 1
+        ppTabStopCenter = 2
+        ppTabStopRight = 3
+        ppTabStopDecimal = 4
+    End Enum
+
 End Namespace

@@ -8,6 +8,15 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
     Public Class FillFormat
         Inherits TextFormat
 
+        Public Property GradientDegree As Single
+            Get
+                Return GetValue(Of Single)("GradientDegree", 0)
+            End Get
+            Set(ByVal value As Single)
+                SetValue("GradientDegree", value)
+            End Set
+        End Property
+
         Public Property Type As MsoFillType
             Get
                 Return GetValue(Of MsoFillType)("Type", MsoFillType.msoFillSolid)
@@ -148,6 +157,12 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
 
     Public Class Table
         Inherits Node
+
+        Public ReadOnly Property Style As TableStyle
+            Get
+                Return Part(Of TableStyle)("Style")
+            End Get
+        End Property
 
         Friend Sub Init(ByVal rows As Integer, ByVal columns As Integer)
             For r As Integer = 1 To rows
@@ -775,6 +790,24 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
                 SetValue("SubAddress", value)
             End Set
         End Property
+
+        Public Property Type As MsoHyperlinkType
+            Get
+                Return GetValue(Of MsoHyperlinkType)("Type", MsoHyperlinkType.msoHyperlinkShape)
+            End Get
+            Set(ByVal value As MsoHyperlinkType)
+                SetValue("Type", value)
+            End Set
+        End Property
+
+        Public Property TextToDisplay As String
+            Get
+                Return GetValue(Of String)("TextToDisplay", "")
+            End Get
+            Set(ByVal value As String)
+                SetValue("TextToDisplay", value)
+            End Set
+        End Property
     End Class
 
 End Namespace
@@ -792,6 +825,55 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
             Get
                 Return pioEffect.AfterEffect
             End Get
+        End Property
+    End Class
+
+    ''' <summary>The trimming of a sound or video (milliseconds).</summary>
+    Public Class MediaFormat
+        Inherits Node
+
+        Public Property StartPoint As Integer
+            Get
+                Return GetValue(Of Integer)("StartPoint", 0)
+            End Get
+            Set(ByVal value As Integer)
+                SetValue("StartPoint", value)
+            End Set
+        End Property
+
+        Public Property EndPoint As Integer
+            Get
+                Return GetValue(Of Integer)("EndPoint", 0)
+            End Get
+            Set(ByVal value As Integer)
+                SetValue("EndPoint", value)
+            End Set
+        End Property
+    End Class
+
+    Public Class Chart
+        Inherits Node
+
+        Public Property ChartStyle As Object
+            Get
+                Return GetValue(Of Object)("ChartStyle", 201)
+            End Get
+            Set(ByVal value As Object)
+                SetValue("ChartStyle", value)
+            End Set
+        End Property
+    End Class
+
+    Public Class TableStyle
+        Inherits Node
+
+        Public Property Name As String
+            Get
+                Return GetValue(Of String)("Name", "Medium Style 2 - Accent 1")
+            End Get
+            Set(ByVal value As String)
+                SetValue("Name", value)
+            End Set
         End Property
     End Class
 

@@ -10,11 +10,34 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
     ''' <summary>The presentation's interface, as the interop assembly names it.</summary>
     Public Interface _Presentation
         ReadOnly Property Name As String
+        ReadOnly Property FullName As String
+    End Interface
+
+    ''' <summary>The slide's interface, as the interop assembly names it.</summary>
+    Public Interface _Slide
+        ReadOnly Property Shapes As Shapes
+        ReadOnly Property TimeLine As TimeLine
     End Interface
 
     Public Class Presentation
         Inherits Node
         Implements _Presentation
+
+        Public Property SnapToGrid As MsoTriState
+            Get
+                Return GetValue(Of MsoTriState)("SnapToGrid", MsoTriState.msoTrue)
+            End Get
+            Set(ByVal value As MsoTriState)
+                SetValue("SnapToGrid", value)
+            End Set
+        End Property
+
+        ''' <summary>The presentation's sections.</summary>
+        Public ReadOnly Property SectionProperties As SectionProperties
+            Get
+                Return New SectionProperties(Me)
+            End Get
+        End Property
 
         Friend pioName As String
         Friend pioPath As String = ""
@@ -74,7 +97,7 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
             End Get
         End Property
 
-        Public ReadOnly Property FullName As String
+        Public ReadOnly Property FullName As String Implements _Presentation.FullName
             Get
                 Return If(pioPath = "", pioName, IO.Path.Combine(pioPath, pioName))
             End Get
@@ -322,6 +345,14 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
 
     Public Class Slide
         Inherits Node
+        Implements _Slide
+
+        ''' <summary>The hyperlinks of the slide: those its shapes' click actions lead to.</summary>
+        Public ReadOnly Property Hyperlinks As Hyperlinks
+            Get
+                Return New Hyperlinks(Shapes.Cast(Of Shape).Where(Function(s) s.ActionSettings(PpMouseActivation.ppMouseClick).Action = PpActionType.ppActionHyperlink).Select(Function(s) s.ActionSettings(PpMouseActivation.ppMouseClick).Hyperlink).ToArray())
+            End Get
+        End Property
 
         Friend Sub SetSlideID(ByVal id As Integer)
             SetValue("SlideID", id)
@@ -360,7 +391,7 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
             End Set
         End Property
 
-        Public ReadOnly Property Shapes As Shapes
+        Public ReadOnly Property Shapes As Shapes Implements _Slide.Shapes
             Get
                 Return New Shapes(Me)
             End Get
@@ -417,7 +448,7 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
             End Get
         End Property
 
-        Public ReadOnly Property TimeLine As TimeLine
+        Public ReadOnly Property TimeLine As TimeLine Implements _Slide.TimeLine
             Get
                 Return Part(Of TimeLine)("TimeLine")
             End Get
@@ -836,6 +867,12 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
     Public Class TextStyle
         Inherits Node
 
+        Public ReadOnly Property Ruler As Ruler
+            Get
+                Return Part(Of Ruler)("Ruler")
+            End Get
+        End Property
+
         Public ReadOnly Property Levels As TextStyleLevels
             Get
                 Return New TextStyleLevels(Me)
@@ -937,6 +974,24 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
 
     Public Class PageSetup
         Inherits Node
+
+        Public Property SlideOrientation As MsoOrientation
+            Get
+                Return GetValue(Of MsoOrientation)("SlideOrientation", MsoOrientation.msoOrientationHorizontal)
+            End Get
+            Set(ByVal value As MsoOrientation)
+                SetValue("SlideOrientation", value)
+            End Set
+        End Property
+
+        Public Property NotesOrientation As MsoOrientation
+            Get
+                Return GetValue(Of MsoOrientation)("NotesOrientation", MsoOrientation.msoOrientationVertical)
+            End Get
+            Set(ByVal value As MsoOrientation)
+                SetValue("NotesOrientation", value)
+            End Set
+        End Property
 
         Public Property SlideSize As PpSlideSizeType
             Get
@@ -1056,6 +1111,88 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
         Public Sub Delete()
             pioParent.Children("Comments").Remove(Me)
         End Sub
+    End Class
+
+
+    ''' <summary>The sections of a presentation: each a name and the index of its first slide.</summary>
+    Public Class SectionProperties
+        Private ReadOnly pioPresentation As Presentation
+
+        Friend Sub New(ByVal p As Presentation)
+            pioPresentation = p
+        End Sub
+
+        Private ReadOnly Property Sections As List(Of Node)
+            Get
+                Return pioPresentation.Children("Sections")
+            End Get
+        End Property
+
+        Public ReadOnly Property Count As Integer
+            Get
+                Return Sections.Count
+            End Get
+        End Property
+
+        Public Function Name(ByVal sectionIndex As Integer) As String
+            Return CType(Sections(sectionIndex - 1), Section).Name
+        End Function
+
+        Public Function FirstSlide(ByVal sectionIndex As Integer) As Integer
+            Return CType(Sections(sectionIndex - 1), Section).FirstSlide
+        End Function
+
+        ''' <summary>Adds a section that starts at that slide; slides before it without a section get a first one, as PowerPoint does.</summary>
+        Public Function AddBeforeSlide(ByVal SlideIndex As Integer, ByVal sectionName As String) As Integer
+            If Sections.Count = 0 AndAlso SlideIndex > 1 Then AddBeforeSlide(1, "Default Section")
+            Dim index As Integer = Sections.Cast(Of Section).Count(Function(s) s.FirstSlide < SlideIndex)
+            Dim section As Section = pioPresentation.AddChild(Of Section)("Sections", index)
+            section.Name = sectionName
+            section.FirstSlide = SlideIndex
+            Return index + 1
+        End Function
+    End Class
+
+    Public Class Section
+        Inherits Node
+
+        Public Property Name As String
+            Get
+                Return GetValue(Of String)("Name", "")
+            End Get
+            Set(ByVal value As String)
+                SetValue("Name", value)
+            End Set
+        End Property
+
+        Public Property FirstSlide As Integer
+            Get
+                Return GetValue(Of Integer)("FirstSlide", 1)
+            End Get
+            Set(ByVal value As Integer)
+                SetValue("FirstSlide", value)
+            End Set
+        End Property
+    End Class
+
+    Public Class Hyperlinks
+        Private ReadOnly pioLinks As Hyperlink()
+
+        Friend Sub New(ByVal links As Hyperlink())
+            pioLinks = links
+        End Sub
+
+        Public ReadOnly Property Count As Integer
+            Get
+                Return pioLinks.Length
+            End Get
+        End Property
+
+        Default Public ReadOnly Property Item(ByVal Index As Integer) As Hyperlink
+            Get
+                Return pioLinks(Index - 1)
+            End Get
+        End Property
     End Class
 
 End Namespace

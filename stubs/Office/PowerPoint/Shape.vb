@@ -105,6 +105,27 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
     Public Class Shape
         Inherits Node
 
+        Private pioThreeD As ThreeDFormat
+
+        Public ReadOnly Property ThreeD As ThreeDFormat
+            Get
+                If pioThreeD Is Nothing Then pioThreeD = New ThreeDFormat()
+                Return pioThreeD
+            End Get
+        End Property
+
+        Public ReadOnly Property MediaFormat As MediaFormat
+            Get
+                Return Part(Of MediaFormat)("MediaFormat")
+            End Get
+        End Property
+
+        Public ReadOnly Property Chart As Chart
+            Get
+                Return Part(Of Chart)("Chart")
+            End Get
+        End Property
+
         Friend Sub Init(ByVal type As MsoShapeType, ByVal id As Integer, ByVal name As String, ByVal left As Single, ByVal top As Single, ByVal width As Single, ByVal height As Single)
             SetValue("Type", type)
             SetValue("Id", id)
@@ -618,6 +639,15 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
 
     Public Class PictureFormat
         Inherits Node
+
+        Public Property ColorType As MsoPictureColorType
+            Get
+                Return GetValue(Of MsoPictureColorType)("ColorType", MsoPictureColorType.msoPictureAutomatic)
+            End Get
+            Set(ByVal value As MsoPictureColorType)
+                SetValue("ColorType", value)
+            End Set
+        End Property
 
         Public Property TransparencyColor As Integer
             Get

@@ -8,6 +8,21 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
     Public Class TextFrame
         Inherits Node
 
+        Public ReadOnly Property Ruler As Ruler
+            Get
+                Return Part(Of Ruler)("Ruler")
+            End Get
+        End Property
+
+        Public Property VerticalAnchor As MsoVerticalAnchor
+            Get
+                Return GetValue(Of MsoVerticalAnchor)("VerticalAnchor", MsoVerticalAnchor.msoAnchorTop)
+            End Get
+            Set(ByVal value As MsoVerticalAnchor)
+                SetValue("VerticalAnchor", value)
+            End Set
+        End Property
+
         Private pioShared As Microsoft.Office.Core.TextFrame2
         Private pioSynced As String
 
@@ -833,6 +848,114 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
             End Get
             Set(ByVal value As Single)
                 [Set]("Brightness", value)
+            End Set
+        End Property
+
+        Public Property TintAndShade As Single
+            Get
+                Return pioFormat.Get(Of Single)(pioName & ".TintAndShade", 0)
+            End Get
+            Set(ByVal value As Single)
+                [Set]("TintAndShade", value)
+            End Set
+        End Property
+    End Class
+
+    ''' <summary>The ruler of a text: its five indent levels and its tab stops.</summary>
+    Public Class Ruler
+        Inherits Node
+
+        Public ReadOnly Property Levels As RulerLevels
+            Get
+                Return New RulerLevels(Me)
+            End Get
+        End Property
+
+        Public ReadOnly Property TabStops As TabStops
+            Get
+                Return New TabStops(Me)
+            End Get
+        End Property
+    End Class
+
+    Public Class RulerLevels
+        Private ReadOnly pioRuler As Ruler
+
+        Friend Sub New(ByVal r As Ruler)
+            pioRuler = r
+        End Sub
+
+        Default Public ReadOnly Property Item(ByVal Index As Integer) As RulerLevel
+            Get
+                While pioRuler.Children("Levels").Count < 5
+                    pioRuler.AddChild(Of RulerLevel)("Levels")
+                End While
+                Return CType(pioRuler.Children("Levels")(Index - 1), RulerLevel)
+            End Get
+        End Property
+    End Class
+
+    Public Class RulerLevel
+        Inherits Node
+
+        Public Property FirstMargin As Single
+            Get
+                Return GetValue(Of Single)("FirstMargin", 0)
+            End Get
+            Set(ByVal value As Single)
+                SetValue("FirstMargin", value)
+            End Set
+        End Property
+
+        Public Property LeftMargin As Single
+            Get
+                Return GetValue(Of Single)("LeftMargin", 0)
+            End Get
+            Set(ByVal value As Single)
+                SetValue("LeftMargin", value)
+            End Set
+        End Property
+    End Class
+
+    Public Class TabStops
+        Private ReadOnly pioRuler As Ruler
+
+        Friend Sub New(ByVal r As Ruler)
+            pioRuler = r
+        End Sub
+
+        Public ReadOnly Property Count As Integer
+            Get
+                Return pioRuler.Children("TabStops").Count
+            End Get
+        End Property
+
+        Public Function Add(ByVal Type As PpTabStopType, ByVal Position As Single) As TabStop
+            Dim t As TabStop = pioRuler.AddChild(Of TabStop)("TabStops")
+            t.Type = Type
+            t.Position = Position
+            Return t
+        End Function
+    End Class
+
+    Public Class TabStop
+        Inherits Node
+
+        Public Property Type As PpTabStopType
+            Get
+                Return GetValue(Of PpTabStopType)("Type", PpTabStopType.ppTabStopLeft)
+            End Get
+            Set(ByVal value As PpTabStopType)
+                SetValue("Type", value)
+            End Set
+        End Property
+
+        Public Property Position As Single
+            Get
+                Return GetValue(Of Single)("Position", 0)
+            End Get
+            Set(ByVal value As Single)
+                SetValue("Position", value)
             End Set
         End Property
     End Class

@@ -49,7 +49,7 @@ Namespace My.Component
                 End If
 
                 Tools.Tracehelp.FinTrace("Init", "CommonTasks", "Ok")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Successfull)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             Catch ex As WindowsApplicationException
                 Tools.Tracehelp.FinTrace("Init", "CommonTasks")
                 Throw

@@ -59,7 +59,7 @@ Namespace My.Component
                     Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndImmediateExit, oMessage)
                 End If
                 Tools.Tracehelp.FinTrace("PreInit", "isApplicationInstalled", "Ok")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Successfull)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             Catch ex As WindowsApplicationException
                 Tools.Tracehelp.FinTrace("PreInit", "isApplicationInstalled")
@@ -82,11 +82,11 @@ Namespace My.Component
             Tools.Tracehelp.DebutTrace("InitComplete", "FinalTasks")
 
             Try
-                TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.ApplicationManager.deleteJALRALORTempFile(paths(resources))
-                TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.ApplicationManager.deleteJALRALORTempFile(paths.TemplateFolder(resources))
+                TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.ApplicationManager.deleteJALRALORTempFile(paths(resources))
+                TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.ApplicationManager.deleteJALRALORTempFile(paths.TemplateFolder(resources))
 
                 Tools.Tracehelp.FinTrace("InitComplete", "FinalTasks", "Ok")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Successfull)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             Catch ex As WindowsApplicationException
                 Tools.Tracehelp.FinTrace("InitComplete", "FinalTasks")
                 Throw
@@ -111,7 +111,7 @@ Namespace My.Component
         Friend Shared Sub ActiveSlide(ByVal iView As PpViewType, ByVal iNumActiveSlide As Integer, Optional ByVal bZoom As Boolean = False)
             Tools.Tracehelp.DebutTrace("Initcomplete", "ActiveSlide")
             Dim docWin As DocumentWindow
-            docWin = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.ApplicationManager.Application.ActiveWindow
+            docWin = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.ApplicationManager.Application.ActiveWindow
 
             With docWin
                 .ViewType = iView

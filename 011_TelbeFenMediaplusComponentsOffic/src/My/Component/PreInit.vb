@@ -86,11 +86,11 @@ Friend NotInheritable Class PreInit
                     .Icon = MessageBoxIcon.Exclamation
                 End With
                 Tracehelp.FinTrace("PreInit", "IsApplicationStarted", "ShowDialogAndStartAgain")
-                Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndStartAgain, oMessageBoxContent)
+                Return New ReadyState(EnuReadyState.ShowDialogAndStartAgain, oMessageBoxContent)
             End If
 
             Tracehelp.FinTrace("PreInit", "IsApplicationStarted", "Ok")
-            Return New ReadyState(ReadyState.EnuReadyState.Ok)
+            Return New ReadyState(EnuReadyState.Ok)
         Catch ex As TelbeFen.Common.Exceptions.WindowsApplicationException
             Tracehelp.FinTrace("PreInit", "IsApplicationStarted")
             Throw
@@ -114,7 +114,7 @@ Friend NotInheritable Class PreInit
     ''' <param name="App101Manager">Gestionnaire du process App</param>
     Friend Shared Sub CommonTasks(ByVal processName As String, ByVal resources As TelbeFen.Mediaplus.Client.Plugin.Base.V1.AssignedUnit.ResourceManager, ByVal paths As Paths, Optional ByRef App101Manager As AU101 = Nothing)
 
-        Dim oCommon As New Common
+        Dim oCommon As New Tools.Common
 
         Tracehelp.DebutTrace("PreInit", "CommonTasks")
         Try
@@ -168,7 +168,7 @@ Friend NotInheritable Class PreInit
             ' Always returns Ok, and resources is not read. The try block keeps the same
             ' error-wrapping shape as the other checks.
             Tracehelp.FinTrace("PreInit", "FinalTasks", "Ok")
-            Return New ReadyState(ReadyState.EnuReadyState.Ok)
+            Return New ReadyState(EnuReadyState.Ok)
         Catch ex As TelbeFen.Common.Exceptions.WindowsApplicationException
             Tracehelp.FinTrace("PreInit", "FinalTasks")
             Throw
@@ -258,12 +258,12 @@ Friend NotInheritable Class PreInit
                         .Icon = MessageBoxIcon.Exclamation
                     End With
                     Tracehelp.FinTrace("PreInit", "IsDialogBoxClosed", "ShowDialogAndExit")
-                    Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndExit, oMessageBoxContent)
+                    Return New ReadyState(EnuReadyState.ShowDialogAndExit, oMessageBoxContent)
                 End If
             End If
 
             Tracehelp.FinTrace("PreInit", "IsDialogBoxClosed", "Ok")
-            Return New ReadyState(ReadyState.EnuReadyState.Ok)
+            Return New ReadyState(EnuReadyState.Ok)
         Catch ex As TelbeFen.Common.Exceptions.WindowsApplicationException
             Tracehelp.FinTrace("PreInit", "IsDialogBoxClosed")
             Throw
@@ -290,7 +290,7 @@ Friend NotInheritable Class PreInit
         Tracehelp.DebutTrace("PreInit", "isApplicationInstalled")
         Try
             'Existence du produit
-            If IsNothing(System.Type.GetTypeFromProgID("PowerPoint.Application.15")) Then
+            If IsNothing(ComRegistry.ClassRegistry.GetTypeFromProgID("PowerPoint.Application.15")) Then
                 oMessageBoxContent = New MessageBoxContent
                 With oMessageBoxContent
                     .Message = resources.GetStringValue("General_Message_H")
@@ -299,7 +299,7 @@ Friend NotInheritable Class PreInit
                     .Icon = MessageBoxIcon.Exclamation
                 End With
                 Tracehelp.FinTrace("PreInit", "isApplicationInstalled", "ShowDialogAndImmediateExit")
-                Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndImmediateExit, oMessageBoxContent)
+                Return New ReadyState(EnuReadyState.ShowDialogAndImmediateExit, oMessageBoxContent)
             End If
             'Existence d'une clé du produit
             regKey = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\15.0\PowerPoint")
@@ -314,13 +314,13 @@ Friend NotInheritable Class PreInit
                     .Icon = MessageBoxIcon.Exclamation
                 End With
                 Tracehelp.FinTrace("PreInit", "isApplicationInstalled", "ShowDialogAndImmediateExit")
-                Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndImmediateExit, oMessageBoxContent)
+                Return New ReadyState(EnuReadyState.ShowDialogAndImmediateExit, oMessageBoxContent)
             Else
                 regKey.Close()
             End If
 
             Tracehelp.FinTrace("PreInit", "isApplicationInstalled", "Ok")
-            Return New ReadyState(ReadyState.EnuReadyState.Ok)
+            Return New ReadyState(EnuReadyState.Ok)
         Catch ex As TelbeFen.Common.Exceptions.WindowsApplicationException
             Tracehelp.FinTrace("PreInit", "isApplicationInstalled")
             Throw
@@ -361,11 +361,11 @@ Friend NotInheritable Class PreInit
                     .Icon = MessageBoxIcon.Exclamation
                 End With
                 Tracehelp.FinTrace("PreInit", "IsHtmlFileExist", "ShowDialogAndImmediateExit")
-                Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndImmediateExit, oMessageBoxContent)
+                Return New ReadyState(EnuReadyState.ShowDialogAndImmediateExit, oMessageBoxContent)
             End If
 
             Tracehelp.FinTrace("PreInit", "IsHtmlFileExist", "Ok")
-            Return New ReadyState(ReadyState.EnuReadyState.Ok)
+            Return New ReadyState(EnuReadyState.Ok)
         Catch ex As TelbeFen.Common.Exceptions.WindowsApplicationException
             Tracehelp.FinTrace("PreInit", "IsHtmlFileExist")
             Throw

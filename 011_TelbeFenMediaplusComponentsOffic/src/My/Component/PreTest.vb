@@ -58,7 +58,7 @@ Namespace My.Component
         ''' </summary>
         ''' <returns></returns>
         ''' <remarks></remarks>
-        Friend Shared Function CommonTasks(ByVal resources As ResourceManager) As AssignedUnit.ReadyState
+        Friend Shared Function CommonTasks(ByVal resources As Base.V1.ResourceManager) As AssignedUnit.ReadyState
             Dim oDialogContent As MessageBoxContent
 
             Tracehelp.DebutTrace("PreTest", "CommonTasks")
@@ -198,7 +198,7 @@ Namespace My.Component
         ''' <param name="presentation"></param>
         ''' <returns></returns>
         ''' <remarks></remarks>
-        Friend Shared Function IsPresentationActive(ByVal resources As ResourceManager,
+        Friend Shared Function IsPresentationActive(ByVal resources As Base.V1.ResourceManager,
                                                     ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation) As AssignedUnit.ReadyState
 
             Dim oDialogContent As New MessageBoxContent()
@@ -242,7 +242,7 @@ Namespace My.Component
         ''' <param name="oTheme"></param>
         ''' <returns></returns>
         ''' <remarks></remarks>
-        Friend Shared Function isFacetteTheme(ByVal resources As ResourceManager, ByVal oTheme As Microsoft.Office.Core.OfficeTheme) As AssignedUnit.ReadyState
+        Friend Shared Function isFacetteTheme(ByVal resources As Base.V1.ResourceManager, ByVal oTheme As Microsoft.Office.Core.OfficeTheme) As AssignedUnit.ReadyState
 
             Dim theme As New Tools.OfficeTheme()
             Dim oDialogContent As New MessageBoxContent()
@@ -284,7 +284,7 @@ Namespace My.Component
         ''' <param name="iStartSlidesCount"></param>
         ''' <returns></returns>
         ''' <remarks></remarks>
-        Friend Shared Function SlidesOk(ByVal resources As ResourceManager, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation, ByVal iStartSlidesCount As Integer) As AssignedUnit.ReadyState
+        Friend Shared Function SlidesOk(ByVal resources As Base.V1.ResourceManager, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation, ByVal iStartSlidesCount As Integer) As AssignedUnit.ReadyState
             Dim oSlideState As Tools.Tag.SlideState
             Dim oDialogContent As New MessageBoxContent()
             Dim oTools As New Tools.Tag()
@@ -336,7 +336,7 @@ Namespace My.Component
         ''' <param name="presentation"></param>
         ''' <returns></returns>
         ''' <remarks></remarks>
-        Friend Shared Function TagOk(ByVal resources As ResourceManager, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation) As AssignedUnit.ReadyState
+        Friend Shared Function TagOk(ByVal resources As Base.V1.ResourceManager, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation) As AssignedUnit.ReadyState
             Dim oDialogContent As New MessageBoxContent()
             Tracehelp.DebutTrace("PreTest", "TagOk")
             Try
@@ -375,7 +375,7 @@ Namespace My.Component
         ''' <param name="presentation"></param>
         ''' <param name="nNumDesign"></param>
         ''' <returns></returns>
-        Friend Shared Function NumberDesignsOk(ByVal resources As ResourceManager, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation, ByVal nNumDesign As Integer) As AssignedUnit.ReadyState
+        Friend Shared Function NumberDesignsOk(ByVal resources As Base.V1.ResourceManager, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation, ByVal nNumDesign As Integer) As AssignedUnit.ReadyState
             Dim oDialogContent As New MessageBoxContent()
             Tracehelp.DebutTrace("PreTest", "NumberDesignsOk")
             Try
@@ -414,7 +414,7 @@ Namespace My.Component
         ''' <param name="nameDesign"></param>
         ''' <param name="numDesign"></param>
         ''' <returns></returns>
-        Friend Shared Function hasDesignName(ByVal resources As ResourceManager, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation, ByVal nameDesign As String, Optional ByRef numDesign As Integer = 0) As AssignedUnit.ReadyState
+        Friend Shared Function hasDesignName(ByVal resources As Base.V1.ResourceManager, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation, ByVal nameDesign As String, Optional ByRef numDesign As Integer = 0) As AssignedUnit.ReadyState
             Dim oDialogContent As New MessageBoxContent
             Dim isDesignNameFound As Boolean = False
             Tracehelp.DebutTrace("PreTest", "hasDesignName")
@@ -462,7 +462,7 @@ Namespace My.Component
         ''' <param name="presentation"></param>
         ''' <param name="iShapeCount"></param>
         ''' <returns></returns>
-        Friend Shared Function TagShapesDesignsOk(ByVal resources As ResourceManager, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation, ByVal iShapeCount As Integer) As AssignedUnit.ReadyState
+        Friend Shared Function TagShapesDesignsOk(ByVal resources As Base.V1.ResourceManager, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation, ByVal iShapeCount As Integer) As AssignedUnit.ReadyState
             Dim oDialogContent As New MessageBoxContent()
             Dim mytags As New Tools.Tag
             Tracehelp.DebutTrace("PreTest", "TagShapesDesignsOk")
@@ -498,7 +498,7 @@ Namespace My.Component
         ''' The master and layout numbers default to 0 and are passed unchanged to
         ''' CheckDesignLayoutSM.
         ''' </summary>
-        Friend Shared Function TagDesignsLayoutSMOk(ByVal resources As ResourceManager, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation, Optional ByVal iNumMaster As Integer = 0, Optional NumberLayout As Integer = 0) As AssignedUnit.ReadyState
+        Friend Shared Function TagDesignsLayoutSMOk(ByVal resources As Base.V1.ResourceManager, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation, Optional ByVal iNumMaster As Integer = 0, Optional NumberLayout As Integer = 0) As AssignedUnit.ReadyState
             Dim oDialogContent As New MessageBoxContent()
             Dim mytags As New Tools.Tag
             Tracehelp.DebutTrace("PreTest", "TagDesignsLayoutSMOk")
@@ -531,7 +531,7 @@ Namespace My.Component
         End Function
 
 
-        Friend Shared Function SlideLayoutOk(ByVal resources As ResourceManager, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation, ByVal iSlide As Integer, ByVal oLayout As Microsoft.Office.Interop.PowerPoint.PpSlideLayout) As AssignedUnit.ReadyState
+        Friend Shared Function SlideLayoutOk(ByVal resources As Base.V1.ResourceManager, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation, ByVal iSlide As Integer, ByVal oLayout As Microsoft.Office.Interop.PowerPoint.PpSlideLayout) As AssignedUnit.ReadyState
 
             Dim oDialogContent As New MessageBoxContent()
             Tracehelp.DebutTrace("PreTest", "SlideLayoutOk")
@@ -572,7 +572,7 @@ Namespace My.Component
         ''' <param name="presentation"></param>
         ''' <returns></returns>
         ''' <remarks></remarks>
-        Friend Shared Function TagShapeOk(ByVal resources As ResourceManager, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation,
+        Friend Shared Function TagShapeOk(ByVal resources As Base.V1.ResourceManager, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation,
                                           ByVal numSlide As Integer, ByVal textTag As String, ByRef returnShape As Tools.Tag.ShapeState,
                                           Optional ByVal isTextEmpty As Boolean = False) As AssignedUnit.ReadyState
 
@@ -638,7 +638,7 @@ Namespace My.Component
         ''' <param name="iInitPar"></param>
         ''' <returns></returns>
         ''' <remarks></remarks>
-        Friend Shared Function IsNumberparagraphOK(ByVal resources As ResourceManager, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation, ByVal iSlide As Integer, ByVal iShape As Integer, ByVal iInitPar As Integer) As AssignedUnit.ReadyState
+        Friend Shared Function IsNumberparagraphOK(ByVal resources As Base.V1.ResourceManager, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation, ByVal iSlide As Integer, ByVal iShape As Integer, ByVal iInitPar As Integer) As AssignedUnit.ReadyState
             Dim oDialogContent As New MessageBoxContent()
             Dim mycommon As New Tools.Common
             Tracehelp.DebutTrace("PreTest", "IsNumberparagraphOK")
@@ -680,7 +680,7 @@ Namespace My.Component
         ''' <param name="resources"></param>
         ''' <param name="presentation"></param>
         ''' <returns></returns>
-        Friend Shared Function AllParagraphsCorrect(ByVal resources As ResourceManager, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation) As AssignedUnit.ReadyState
+        Friend Shared Function AllParagraphsCorrect(ByVal resources As Base.V1.ResourceManager, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation) As AssignedUnit.ReadyState
             Dim oDialogContent As New MessageBoxContent()
             Dim myCommon As New Tools.Common
             Dim isCountParagraphsOk As Boolean = True
@@ -764,7 +764,7 @@ Namespace My.Component
         ''' <param name="returnShape"></param>
         ''' <returns></returns>
         ''' <remarks></remarks>
-        Friend Shared Function IsFormGrouped(ByVal resources As ResourceManager, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation, ByVal numSlide As Integer, ByVal returnShape As Tools.Tag.ShapeState) As AssignedUnit.ReadyState
+        Friend Shared Function IsFormGrouped(ByVal resources As Base.V1.ResourceManager, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation, ByVal numSlide As Integer, ByVal returnShape As Tools.Tag.ShapeState) As AssignedUnit.ReadyState
             Dim oDialogContent As New MessageBoxContent()
             Tracehelp.DebutTrace("PreTest", "IsFormGrouped")
             Try
@@ -805,7 +805,7 @@ Namespace My.Component
         ''' <param name="oTypeForm">Type de la forme mais facultatif</param>
         ''' <returns></returns>
         ''' <remarks></remarks>
-        Friend Shared Function IsFormDeleted(ByVal resources As ResourceManager,
+        Friend Shared Function IsFormDeleted(ByVal resources As Base.V1.ResourceManager,
                                              ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation,
                                              ByVal iSlide As Integer,
                                              ByVal oReturn As Tools.Tag.ShapeState,
@@ -856,7 +856,7 @@ Namespace My.Component
         ''' <param name="sObjectName"></param>
         ''' <returns></returns>
         ''' <remarks></remarks>
-        Friend Shared Function ObjectDeletedOrAdded(ByVal resources As ResourceManager, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation, ByVal iNumSlide As Integer, ByVal sFrameName As String, ByVal bGroup As Boolean, ByVal initialNumberObject As Integer, ByVal sObjectName As String) As AssignedUnit.ReadyState
+        Friend Shared Function ObjectDeletedOrAdded(ByVal resources As Base.V1.ResourceManager, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation, ByVal iNumSlide As Integer, ByVal sFrameName As String, ByVal bGroup As Boolean, ByVal initialNumberObject As Integer, ByVal sObjectName As String) As AssignedUnit.ReadyState
             Dim oDialogContent As New MessageBoxContent()
             Dim myCommon As New Tools.Common
             Dim graphcount As List(Of Tools.Common.GraphResult) = Nothing
@@ -918,7 +918,7 @@ Namespace My.Component
         ''' <param name="iCountWord"></param>
         ''' <returns></returns>
         ''' <remarks></remarks>
-        Friend Shared Function MoreWordsOK(ByVal resources As ResourceManager, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation, ByVal iSlide As Integer, ByVal iShape As Integer, ByVal sText As String, ByVal iCountWord As Integer) As AssignedUnit.ReadyState
+        Friend Shared Function MoreWordsOK(ByVal resources As Base.V1.ResourceManager, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation, ByVal iSlide As Integer, ByVal iShape As Integer, ByVal sText As String, ByVal iCountWord As Integer) As AssignedUnit.ReadyState
 
             Dim oDialogContent As New MessageBoxContent()
             Dim myTextRange As Microsoft.Office.Core.TextRange2 = Nothing
@@ -976,7 +976,7 @@ Namespace My.Component
         ''' <param name="iPos"></param>
         ''' <returns></returns>
         ''' <remarks></remarks>
-        Friend Shared Function IsWordOK(ByVal resources As ResourceManager, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation, ByVal numSlide As Integer, ByVal numShape As Integer, ByVal numParagraph As Integer, ByVal text As String, ByRef iPos As Integer) As AssignedUnit.ReadyState
+        Friend Shared Function IsWordOK(ByVal resources As Base.V1.ResourceManager, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation, ByVal numSlide As Integer, ByVal numShape As Integer, ByVal numParagraph As Integer, ByVal text As String, ByRef iPos As Integer) As AssignedUnit.ReadyState
 
             Dim oDialogContent As New MessageBoxContent()
             Dim myTextRange As Microsoft.Office.Core.TextRange2 = Nothing
@@ -1036,7 +1036,7 @@ Namespace My.Component
         ''' <param name="presentation"></param>
         ''' <returns></returns>
         ''' <remarks></remarks>
-        Friend Shared Function AnimationVisibleOk(ByVal resources As ResourceManager, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation) As AssignedUnit.ReadyState
+        Friend Shared Function AnimationVisibleOk(ByVal resources As Base.V1.ResourceManager, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation) As AssignedUnit.ReadyState
             Dim oDialogContent As New MessageBoxContent()
             Tracehelp.DebutTrace("PreTest", "AnimationVisibleOk")
             Try
@@ -1074,7 +1074,7 @@ Namespace My.Component
         ''' slide numSlide uses, found by name in master numMaster. The CustomLayout argument is
         ''' fifth here and sixth in the other overload, and the last two Integers are optional.
         ''' </summary>
-        Friend Shared Function IsSlideMasterOK(ByVal resources As ResourceManager, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation, ByVal countShapeD As Integer, ByVal numSlide As Integer, ByRef customLayout As Microsoft.Office.Interop.PowerPoint.CustomLayout, Optional ByVal shapeLayout As Integer = 0, Optional numMaster As Integer = 1) As AssignedUnit.ReadyState
+        Friend Shared Function IsSlideMasterOK(ByVal resources As Base.V1.ResourceManager, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation, ByVal countShapeD As Integer, ByVal numSlide As Integer, ByRef customLayout As Microsoft.Office.Interop.PowerPoint.CustomLayout, Optional ByVal shapeLayout As Integer = 0, Optional numMaster As Integer = 1) As AssignedUnit.ReadyState
             Dim oDialogContent As New MessageBoxContent()
             Dim mycommon As New Tools.Common
             Dim mycontainer As New Tools.Tag
@@ -1134,7 +1134,7 @@ Namespace My.Component
         ''' <param name="iShapeLayout"></param>
         ''' <returns></returns>
         ''' <remarks></remarks>
-        Friend Shared Function IsSlideMasterOK(ByVal resources As ResourceManager, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation, ByVal iShapeCount As Integer, ByVal iSlide As Integer, ByVal iParagraph As Integer, ByRef oCustomLayout As Microsoft.Office.Interop.PowerPoint.CustomLayout, ByVal iShapeLayout As Integer) As AssignedUnit.ReadyState
+        Friend Shared Function IsSlideMasterOK(ByVal resources As Base.V1.ResourceManager, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation, ByVal iShapeCount As Integer, ByVal iSlide As Integer, ByVal iParagraph As Integer, ByRef oCustomLayout As Microsoft.Office.Interop.PowerPoint.CustomLayout, ByVal iShapeLayout As Integer) As AssignedUnit.ReadyState
             ' Overload that also compares paragraph counts in the layout and the master. The
             ' CustomLayout argument is sixth here and fifth in the other overload, which is how a
             ' call picks between them.
@@ -1339,7 +1339,7 @@ Namespace My.Component
         ''' <param name="iShapeDM">Numero de formas en el SlideMaster(01)</param>
         ''' <param name="iShapeDispo">Numero Formas en el Layout disponible</param>
         ''' <returns></returns>
-        Friend Shared Function NewShapeInMask(ByVal resources As ResourceManager, ByVal nNumMaster As Integer, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation, ByVal iSlide As Integer, Optional iShapeDM As Integer = 0, Optional ByVal iShapeDispo As Integer = 0) As AssignedUnit.ReadyState
+        Friend Shared Function NewShapeInMask(ByVal resources As Base.V1.ResourceManager, ByVal nNumMaster As Integer, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation, ByVal iSlide As Integer, Optional iShapeDM As Integer = 0, Optional ByVal iShapeDispo As Integer = 0) As AssignedUnit.ReadyState
 
             Dim oDialogContent As New MessageBoxContent
             Dim mycommon As New Tools.Common
@@ -1417,7 +1417,7 @@ Namespace My.Component
         ''' <param name="iCountColumn"></param>
         ''' <param name="iCountRow"></param>
         ''' <returns></returns>
-        Friend Shared Function isTableOk(ByVal resources As ResourceManager, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation, ByVal iNumSlide As Integer, ByVal iShapeIndex As Integer, ByVal iCountColumn As Integer, ByVal iCountRow As Integer) As AssignedUnit.ReadyState
+        Friend Shared Function isTableOk(ByVal resources As Base.V1.ResourceManager, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation, ByVal iNumSlide As Integer, ByVal iShapeIndex As Integer, ByVal iCountColumn As Integer, ByVal iCountRow As Integer) As AssignedUnit.ReadyState
             Dim oDialogContent As New MessageBoxContent()
             Dim oTable As Microsoft.Office.Interop.PowerPoint.Table = Nothing
             Dim vCol As Microsoft.Office.Interop.PowerPoint.Column = Nothing
@@ -1495,7 +1495,7 @@ Namespace My.Component
         ''' <param name="presentation"></param>
         ''' <returns></returns>
         ''' <remarks></remarks>
-        Friend Shared Function HasNumberAnimationsVisible(ByVal resources As ResourceManager, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation, ByRef tabAnimation As System.Windows.Automation.AutomationElement, ByRef isVisibleAnimationPane As Boolean, ByRef isTabAnimationSelected As Boolean) As Boolean
+        Friend Shared Function HasNumberAnimationsVisible(ByVal resources As Base.V1.ResourceManager, ByVal presentation As Microsoft.Office.Interop.PowerPoint.Presentation, ByRef tabAnimation As System.Windows.Automation.AutomationElement, ByRef isVisibleAnimationPane As Boolean, ByRef isTabAnimationSelected As Boolean) As Boolean
             ' Reports whether the selected slide has custom animations. When it does, the ribbon
             ' goes back to the Home tab and the animation pane is hidden. The three ByRef
             ' arguments are outputs and are written even when the result is False, except on the

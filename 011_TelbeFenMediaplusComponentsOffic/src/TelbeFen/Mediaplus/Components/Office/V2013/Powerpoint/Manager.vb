@@ -207,7 +207,7 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint
         Protected Overrides Sub MessageBoxOnShown(ByVal sender As Object, ByVal e As System.EventArgs)
             MyBase.MessageBoxOnShown(sender, e)
             ' si le composant affiche une messagebox : fermeture d'une éventuelle waitdialog
-            My.Component.ApplicationManager.CloseWaitDialog(WaitDialogManager.WaitDialogShowState.Unknow)
+            My.Component.ApplicationManager.CloseWaitDialog(WaitDialogManager.WaitDialogShowState.None)
         End Sub
 
         Protected Overrides Sub MessageBoxOnClosed(ByVal sender As Object, ByVal e As System.EventArgs)
@@ -219,14 +219,14 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint
             If pioOptions.UseWaitDialog Then
                 ' on affiche une nouvelle waitdialog
                 Select Case Me.currentMode
-                    Case WaitDialogManager.WaitDialogShowState.ManageGoToNextAU
-                        My.Component.ApplicationManager.StartWaitDialog(WaitDialogManager.WaitDialogShowState.ManageGoToNextAU, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 2000, 1000)
-                    Case WaitDialogManager.WaitDialogShowState.ManageTestCurrentAU
-                        My.Component.ApplicationManager.StartWaitDialog(WaitDialogManager.WaitDialogShowState.ManageTestCurrentAU, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 0, 1000)
-                    Case WaitDialogManager.WaitDialogShowState.ManageTestCompleteCurrentAU
-                        My.Component.ApplicationManager.StartWaitDialog(WaitDialogManager.WaitDialogShowState.ManageTestCompleteCurrentAU, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 0, 1000)
-                    Case WaitDialogManager.WaitDialogShowState.FormsManagerStartAgain
-                        My.Component.ApplicationManager.StartWaitDialog(WaitDialogManager.WaitDialogShowState.FormsManagerStartAgain, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 2000, 1000)
+                    Case WaitDialogManager.WaitDialogShowState.GoToNextAU
+                        My.Component.ApplicationManager.StartWaitDialog(WaitDialogManager.WaitDialogShowState.GoToNextAU, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 2000, 1000)
+                    Case WaitDialogManager.WaitDialogShowState.TestCurrentAU
+                        My.Component.ApplicationManager.StartWaitDialog(WaitDialogManager.WaitDialogShowState.TestCurrentAU, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 0, 1000)
+                    Case WaitDialogManager.WaitDialogShowState.TestCompleteCurrentAU
+                        My.Component.ApplicationManager.StartWaitDialog(WaitDialogManager.WaitDialogShowState.TestCompleteCurrentAU, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 0, 1000)
+                    Case WaitDialogManager.WaitDialogShowState.StartAgainExercice
+                        My.Component.ApplicationManager.StartWaitDialog(WaitDialogManager.WaitDialogShowState.StartAgainExercice, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 2000, 1000)
                 End Select
             End If
         End Sub
@@ -245,48 +245,48 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint
         ''' </summary>
         Protected Overrides Sub ManageGoToNextAU()
             If pioOptions.UseWaitDialog Then
-                Me.currentMode = WaitDialogManager.WaitDialogShowState.ManageGoToNextAU
-                My.Component.ApplicationManager.StartWaitDialog(WaitDialogManager.WaitDialogShowState.ManageGoToNextAU, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 2000, 1000)
+                Me.currentMode = WaitDialogManager.WaitDialogShowState.GoToNextAU
+                My.Component.ApplicationManager.StartWaitDialog(WaitDialogManager.WaitDialogShowState.GoToNextAU, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 2000, 1000)
             End If
             MyBase.ManageGoToNextAU()
-            My.Component.ApplicationManager.CloseWaitDialog(WaitDialogManager.WaitDialogShowState.ManageGoToNextAU)
+            My.Component.ApplicationManager.CloseWaitDialog(WaitDialogManager.WaitDialogShowState.GoToNextAU)
         End Sub
 
         Protected Overrides Function ManageTestCurrentAU() As Boolean
             If pioOptions.UseWaitDialog Then
-                Me.currentMode = WaitDialogManager.WaitDialogShowState.ManageTestCurrentAU
-                My.Component.ApplicationManager.StartWaitDialog(WaitDialogManager.WaitDialogShowState.ManageTestCurrentAU, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 0, 1000)
+                Me.currentMode = WaitDialogManager.WaitDialogShowState.TestCurrentAU
+                My.Component.ApplicationManager.StartWaitDialog(WaitDialogManager.WaitDialogShowState.TestCurrentAU, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 0, 1000)
             End If
             ' The result is stored first so that the dialog is closed before the value is
             ' returned.
             Dim tmpRes As Boolean = MyBase.ManageTestCurrentAU()
-            My.Component.ApplicationManager.CloseWaitDialog(WaitDialogManager.WaitDialogShowState.ManageTestCurrentAU)
+            My.Component.ApplicationManager.CloseWaitDialog(WaitDialogManager.WaitDialogShowState.TestCurrentAU)
             Return tmpRes
         End Function
 
         Protected Overrides Function ManageTestCompleteCurrentAU() As Boolean
             If pioOptions.UseWaitDialog Then
-                Me.currentMode = WaitDialogManager.WaitDialogShowState.ManageTestCompleteCurrentAU
-                My.Component.ApplicationManager.StartWaitDialog(WaitDialogManager.WaitDialogShowState.ManageTestCompleteCurrentAU, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 0, 1000)
+                Me.currentMode = WaitDialogManager.WaitDialogShowState.TestCompleteCurrentAU
+                My.Component.ApplicationManager.StartWaitDialog(WaitDialogManager.WaitDialogShowState.TestCompleteCurrentAU, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 0, 1000)
             End If
             Dim tmpRes As Boolean = MyBase.ManageTestCompleteCurrentAU()
-            My.Component.ApplicationManager.CloseWaitDialog(WaitDialogManager.WaitDialogShowState.ManageTestCompleteCurrentAU)
+            My.Component.ApplicationManager.CloseWaitDialog(WaitDialogManager.WaitDialogShowState.TestCompleteCurrentAU)
             Return tmpRes
         End Function
 
         Protected Overrides Sub FormsManagerOnStartAgain()
             If pioOptions.UseWaitDialog Then
-                Me.currentMode = WaitDialogManager.WaitDialogShowState.FormsManagerStartAgain
-                My.Component.ApplicationManager.StartWaitDialog(WaitDialogManager.WaitDialogShowState.FormsManagerStartAgain, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 2000, 1000)
+                Me.currentMode = WaitDialogManager.WaitDialogShowState.StartAgainExercice
+                My.Component.ApplicationManager.StartWaitDialog(WaitDialogManager.WaitDialogShowState.StartAgainExercice, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 2000, 1000)
             End If
             MyBase.FormsManagerOnStartAgain()
-            My.Component.ApplicationManager.CloseWaitDialog(WaitDialogManager.WaitDialogShowState.FormsManagerStartAgain)
+            My.Component.ApplicationManager.CloseWaitDialog(WaitDialogManager.WaitDialogShowState.StartAgainExercice)
         End Sub
 
         Protected Overrides Sub FormsManagerOnQuit()
             ' Base quit handling runs before any wait dialog is closed.
             MyBase.FormsManagerOnQuit()
-            My.Component.ApplicationManager.CloseWaitDialog(WaitDialogManager.WaitDialogShowState.Unknow)
+            My.Component.ApplicationManager.CloseWaitDialog(WaitDialogManager.WaitDialogShowState.None)
         End Sub
 
 #End Region
@@ -296,7 +296,7 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint
         ''' on screen over an error.
         ''' </summary>
         Private Sub ThrowException(ByVal SerializedException As String) Handles MyBase.ExceptionThrown
-            My.Component.ApplicationManager.CloseWaitDialog(WaitDialogManager.WaitDialogShowState.Unknow)
+            My.Component.ApplicationManager.CloseWaitDialog(WaitDialogManager.WaitDialogShowState.None)
         End Sub
 
 #End Region

@@ -48,7 +48,7 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.Component
             End Get
         End Property
 
-        Public Overloads ReadOnly Property WorkingFile(ByVal resource As Base.V1.AssignedUnit.ResourceManager, ByVal fileName As String) As String
+        Public Overloads ReadOnly Property WorkingFile(ByVal resource As Base.V1.AssignedUnit.ResourceManager, Optional ByVal fileName As String = "") As String
             Get
                 Return System.IO.Path.Combine(Me.WorkingFolder(resource), fileName)
             End Get

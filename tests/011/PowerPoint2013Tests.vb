@@ -1,0 +1,207 @@
+' Part 011 (PowerPoint 2013) through the example host's start: the component Manager created and
+' driven as the host drives it, the learner's work done on the stand-in PowerPoint or the animation's
+' variables.
+Imports Microsoft.Win32
+Imports TelbeFen.Mediaplus.Client.Plugin.Base.V1.Forms
+Imports Ppt = Microsoft.Office.Interop.PowerPoint
+
+Public Class PowerPoint2013Tests
+
+    Private Const RecentFolders As String = "Software\Microsoft\Office\15.0\PowerPoint\RecentFolderList"
+
+    ''' <summary>AU2x6117 asks the learner to run the slide show and show its third slide.</summary>
+    Private Shared Sub StartSlideShowUnit(run As PowerPoint2013Run)
+        run.WritePractice(5)
+        run.SetUnitStrings("AU2x6117", "Html_Response_A", "Run the slide show", "Html_Response_B", "Show the third slide", "Html_Response_C", "Show the exercise")
+        run.StartUnits("2x6117")
+    End Sub
+
+    <Fact>
+    Public Sub InteractiveUnit_GivesFullScoreOnlyForTheLearnersWork()
+        Using run As New PowerPoint2013Run()
+            StartSlideShowUnit(run)
+            Assert.Contains("AU 2x6117 InitComplete: Ok", run.Output.ToString())
+            run.Manager.TestCurrentAU()
+            Assert.Equal(0, run.LastResult.Score)
+            Assert.Equal("Run the slide show", run.LastResult.Message)
+
+            run.Manager.StartAgain()
+            Dim show As Ppt.SlideShowWindow = PowerPoint2013Run.PowerPoint.ActivePresentation.SlideShowSettings.Run()
+            show.View.GotoSlide(3)
+            run.Manager.TestCurrentAU()
+            Assert.Equal(100, run.LastResult.Score)
+            Assert.Equal("Well done", run.LastResult.Message)
+        End Using
+    End Sub
+
+    ''' <summary>AU2x688003 grades the animation's Bravo variable.</summary>
+    Private Shared Sub SetAnimationUnit(run As PowerPoint2013Run, unit As String)
+        Directory.CreateDirectory(Path.Combine(run.AnimationFolder, unit))
+        File.WriteAllText(Path.Combine(run.AnimationFolder, unit, "index.html"), "<html></html>")
+        run.SetUnitStrings("AU" & unit, "Var_AnimComp_Reference", unit, "HtmlContainer_FileName", "index.html", "Title", "PowerPoint")
+    End Sub
+
+    <Fact>
+    Public Sub HtmlUnit_IsGradedFromTheAnimationsVariables()
+        Using run As New PowerPoint2013Run()
+            SetAnimationUnit(run, "2x688003")
+            run.SetStrings("Component", "Html_WellDone_AnimComp", "Bravo!", "Html_Response_A_AnimComp", "Not yet")
+            run.StartUnits("2x688003")
+            HtmlContainerManager.Open.InvokeMember("flash", "SetVariable", "Bravo", "false")
+            run.Manager.TestCurrentAU()
+            Assert.Equal(0, run.LastResult.Score)
+            Assert.Equal("Not yet", run.LastResult.Message)
+
+            run.Manager.StartAgain()
+            HtmlContainerManager.Open.InvokeMember("flash", "SetVariable", "Bravo", "true")
+            run.Manager.TestCurrentAU()
+            Assert.Equal(100, run.LastResult.Score)
+            Assert.Equal("Bravo!", run.LastResult.Message)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub UnitIdNamingNoClass_IsRunByTheFactorysModelUnit()
+        Using run As New PowerPoint2013Run()
+            run.WritePractice(3)
+            run.SetUnitStrings("_AUModel")
+            run.StartUnits("2x9999")
+            Assert.Contains("AU 2x9999 InitComplete: Ok", run.Output.ToString())
+            run.Manager.TestCurrentAU()
+            Assert.Equal(100, run.LastResult.Score)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Navigation_GoesToTheNextUnitStartsAgainAndQuitsOnlyWhenPowerPointIsFree()
+        Using run As New PowerPoint2013Run()
+            SetAnimationUnit(run, "2x688004")
+            run.WritePractice(5)
+            run.SetUnitStrings("AU2x6117")
+            run.StartUnits("2x688004", "2x6117")
+            Dim first = run.Manager.CurrentAU
+            run.Manager.StartAgain()
+            Assert.NotSame(first, run.Manager.CurrentAU)
+            Assert.Equal("2x688004", run.Manager.CurrentAU.Id)
+            run.Manager.GoToNextAU()
+            Assert.Equal("2x6117", run.Manager.CurrentAU.Id)
+            Assert.Contains("AU 2x6117 InitComplete: Ok", run.Output.ToString())
+
+            ' A dialog box open in PowerPoint keeps the learner in the exercise.
+            PowerPoint2013Run.PowerPoint.ModalDialog = "Find"
+            Assert.False(run.Manager.Quit())
+            Assert.Contains("Message [Warning] PowerPoint is busy", run.Output.ToString())
+            PowerPoint2013Run.PowerPoint.ModalDialog = Nothing
+            Assert.True(run.Manager.Quit())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PreInit_StopsWhenPowerPoint2013IsNotInstalledOrWasNeverStarted()
+        Using run As New PowerPoint2013Run()
+            ComRegistry.ClassRegistry.Unregistered.Add("PowerPoint.Application.15")
+            Try
+                StartSlideShowUnit(run)
+            Finally
+                ComRegistry.ClassRegistry.Unregistered.Remove("PowerPoint.Application.15")
+            End Try
+            Assert.Contains("AU 2x6117 PreInit: ShowDialogAndImmediateExit", run.Output.ToString())
+            Assert.Contains("Message [Warning] PowerPoint is not installed", run.Output.ToString())
+        End Using
+        Using run As New PowerPoint2013Run()
+            Registry.CurrentUser.DeleteSubKeyTree(PowerPoint2013Run.FirstRunKey)
+            StartSlideShowUnit(run)
+            Assert.Contains("AU 2x6117 PreInit: ShowDialogAndImmediateExit", run.Output.ToString())
+            Assert.Contains("Message [Warning] PowerPoint was never started", run.Output.ToString())
+            Assert.Empty(Ppt.Application.Running)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PhaseError_IsWrappedWithTheUnitsErrorNumber()
+        Using run As New PowerPoint2013Run()
+            ' No practice file: Init cannot copy it.
+            run.SetUnitStrings("AU2x6117")
+            run.StartUnits("2x6117")
+            Assert.Contains("Exception: [22492506] TelbeFen.Common.Exceptions.WindowsApplicationException", run.Output.ToString())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TestComplete_RestoresTheFoldersPreInitSaved()
+        Using run As New PowerPoint2013Run()
+            Using key As RegistryKey = Registry.CurrentUser.CreateSubKey(RecentFolders)
+                key.SetValue("Default", "/home/learner/Slides")
+                key.DeleteValue("PictureDir", False)
+            End Using
+            StartSlideShowUnit(run)
+            Dim working As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.Personal), PowerPoint2013Run.ExerciseFolder)
+            Assert.Equal(working, Registry.CurrentUser.OpenSubKey(RecentFolders).GetValue("Default"))
+            Assert.True(File.Exists(Path.Combine(working, "Exercise.pptx")))
+
+            run.Manager.TestCurrentAU()
+            Assert.Equal("/home/learner/Slides", Registry.CurrentUser.OpenSubKey(RecentFolders).GetValue("Default"))
+            Assert.Null(Registry.CurrentUser.OpenSubKey(RecentFolders).GetValue("PictureDir"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PreTest_AsksToWaitWhilePowerPointIsBusyAndToStartAgainWhenSlidesWereAdded()
+        Using run As New PowerPoint2013Run()
+            StartSlideShowUnit(run)
+            Dim presentation As Ppt.Presentation = PowerPoint2013Run.PowerPoint.ActivePresentation
+            PowerPoint2013Run.PowerPoint.ModalDialog = "Replace"
+            run.Manager.TestCurrentAU()
+            Assert.Contains("AU 2x6117 PreTest: ShowDialogAndWaitForManualAction", run.Output.ToString())
+            PowerPoint2013Run.PowerPoint.ModalDialog = Nothing
+
+            presentation.Slides.Add(6, Ppt.PpSlideLayout.ppLayoutBlank)
+            run.Manager.TestCurrentAU()
+            Assert.Contains("AU 2x6117 PreTest: ShowDialogAndStartAgain", run.Output.ToString())
+            Assert.Contains("Message [Warning] Slides were added or deleted", run.Output.ToString())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PreTest_AsksToStartAgainUntilTheThemeIsFacette()
+        Using run As New PowerPoint2013Run()
+            run.WritePractice(5)
+            run.SetUnitStrings("AU2x6202", "General_Message_F", "Apply the Facet theme")
+            run.StartUnits("2x6202")
+            run.Manager.TestCurrentAU()
+            Assert.Contains("Message [Warning] Apply the Facet theme", run.Output.ToString())
+
+            Dim fonts = PowerPoint2013Run.PowerPoint.ActivePresentation.SlideMaster.Theme.ThemeFontScheme
+            fonts.MajorFont(Microsoft.Office.Core.MsoFontLanguageIndex.msoThemeLatin).Name = "Trebuchet MS"
+            fonts.MinorFont(Microsoft.Office.Core.MsoFontLanguageIndex.msoThemeLatin).Name = "Trebuchet MS"
+            Dim before As Integer = run.Output.ToString().Length
+            run.Manager.TestCurrentAU()
+            Assert.Contains("AU 2x6202 PreTest", run.Output.ToString().Substring(before))
+            Assert.DoesNotContain("Apply the Facet theme", run.Output.ToString().Substring(before))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Paths_EmptyTheTemplatesFolderPowerPointsOptionsName()
+        Using run As New PowerPoint2013Run()
+            Dim documents As String = Environment.GetFolderPath(Environment.SpecialFolder.Personal)
+            Dim personal As String = Path.Combine(run.Folder, "Templates")
+            Dim usual As String = Path.Combine(documents, "Custom Office Templates", "JALRALOR")
+            Directory.CreateDirectory(Path.Combine(personal, "JALRALOR"))
+            Directory.CreateDirectory(usual)
+            File.WriteAllText(Path.Combine(personal, "JALRALOR", "left.potx"), "")
+            File.WriteAllText(Path.Combine(usual, "kept.potx"), "")
+            Using key As RegistryKey = Registry.CurrentUser.CreateSubKey(PowerPoint2013Run.FirstRunKey & "\Options")
+                key.SetValue("PersonalTemplates", personal)
+            End Using
+            Try
+                StartSlideShowUnit(run)
+                Assert.False(File.Exists(Path.Combine(personal, "JALRALOR", "left.potx")))
+                Assert.True(File.Exists(Path.Combine(usual, "kept.potx")))
+            Finally
+                Registry.CurrentUser.DeleteSubKeyTree(PowerPoint2013Run.FirstRunKey & "\Options")
+            End Try
+        End Using
+    End Sub
+
+End Class

@@ -68,7 +68,7 @@ Friend Class AU4x8215
         Try
             'vérification de l'application
             oReturn = My.Component.PreInit.IsValidApplication(Me.Resources)
-            If oReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If oReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return oReturn
             End If
@@ -233,7 +233,7 @@ Friend Class AU4x8215
             oReturn = My.Component.PreTest.CommonTasks(Me.Resources)
             ' Each check returns the first non-OK state as is, and the later checks are skipped.
             ' The application is activated before the edit-mode check and the workbook checks.
-            If oReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If oReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oReturn
             End If
@@ -245,7 +245,7 @@ Friend Class AU4x8215
             'Vérification si le programme est en mode Edition
             '------------------------------------------------
             oReturn = My.Component.PreTest.IsInEditMode(Me.Resources)
-            If oReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If oReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oReturn
             End If
@@ -253,7 +253,7 @@ Friend Class AU4x8215
             'Vérification du classeur contenu dans l'application
             '----------------------------------------------------
             oReturn = My.Component.PreTest.GetWorkBook(Me.Resources, xl, Paths.WorkingFile(Me.Resources, CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1")), Me.Paths)
-            If oReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If oReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oReturn
             End If
@@ -261,7 +261,7 @@ Friend Class AU4x8215
             'Vérifie que l'application n'est pas visible
             '---------------------------------------------------
             oReturn = My.Component.PreTest.IsWorkBookHide(Me.Resources, CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
-            If oReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If oReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oReturn
             End If
@@ -269,7 +269,7 @@ Friend Class AU4x8215
             'Vérification que le document soit actif
             '---------------------------------------------------
             oReturn = My.Component.PreTest.IsWorkBookActive(Me.Resources, xl)
-            If oReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If oReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oReturn
             End If
@@ -321,22 +321,22 @@ Friend Class AU4x8215
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
                 ' Every scored outcome, pass or fail, returns OK. The ReadyState reports whether
                 ' the run completed, and the verdict travels in result.
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             ElseIf xl.Sheets.Count < 3 Then
                 result.Score = 0
                 result.Message = CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_A")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             ElseIf HasSheetName(xl) Then
                 result.Score = 0
                 result.Message = CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_B")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             ElseIf IsSheetRenamed(xl) Then
                 result.Score = 0
                 result.Message = CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_SRF")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             Else
                 ' Full score is given only after all four failure checks pass.
                 result.Score = 100
@@ -359,7 +359,7 @@ Friend Class AU4x8215
         End Try
 
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -376,13 +376,13 @@ Friend Class AU4x8215
             'Tâches communes
             '-------------------
             oReturn = My.Component.TestComplete.CommonTasks(Me.Resources)
-            If oReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If oReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' A ComponentKillError still tries to close everything in the working and template
                 ' folders. If that cleanup fails too, its state is returned in place of the kill
                 ' error.
-                If oReturn.ReadyState = AssignedUnit.ReadyState.EnuReadyState.ComponentKillError Then
+                If oReturn.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim oCloseAllFiles As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Resources), Me.Paths.TemplateFolder(Resources), Resources)
-                    If oCloseAllFiles.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+                    If oCloseAllFiles.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return oCloseAllFiles
                     End If
@@ -394,7 +394,7 @@ Friend Class AU4x8215
             'Vérification si le programme est en mode Edition
             '------------------------------------------------
             oReturn = My.Component.PreTest.IsInEditMode(Me.Resources)
-            If oReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If oReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return oReturn
             End If
@@ -407,7 +407,7 @@ Friend Class AU4x8215
             'martiene, il sera possible de fermer le classeur. Sans cette methode, il faudra forcément que les tests soit validés pour fermer le classeur par l'utilisateur
             '-------------------------------------------------------------------------------------------------------------------------------------------------------------------
             oReturn = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If oReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If oReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return oReturn
             End If
@@ -419,7 +419,7 @@ Friend Class AU4x8215
             'fermeture du fichier et mise à blanc dans le répertoire MEDIAPLUS\temp et template, restauration de la barre de formule 
             '------------------------------------------------------------------------------------------------------------------------
             oReturn = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Resources), Me.Paths.TemplateFolder(Resources), Resources)
-            If oReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If oReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return oReturn
             End If

@@ -106,7 +106,7 @@ Friend Class AU4x8101
             res = My.Component.PreInit.IsValidApplication(Resources)
 
             'Verifie si la validation de l'application s'est déroulée correctement.
-            If res.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Succeed Then
+            If res.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Fermeture si erreur
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
 
@@ -118,7 +118,7 @@ Friend Class AU4x8101
             res = My.Component.PreInit.IsApplicationStarted(Resources)
 
             'Vérifie si la validation de l'application c'est terminée.
-            If res.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Succeed Then
+            If res.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Fermeture si erreur
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
 
@@ -337,7 +337,7 @@ Friend Class AU4x8101
 
             'Bloc de vérification du statut de l'unité
             'Si le traitement c'est mal passé : sortie de procédure de Pré-test
-            If (res.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Succeed) Then
+            If (res.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 
                 'Fermeture si erreur
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
@@ -353,7 +353,7 @@ Friend Class AU4x8101
             res = My.Component.PreTest.IsInEditMode(Resources)
 
             'Valide l'état de sortie
-            If (res.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Succeed) Then
+            If (res.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 'Fermeture si erreur
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 
@@ -365,7 +365,7 @@ Friend Class AU4x8101
             res = My.Component.PreTest.IsWorkBookHide(Resources, "")
 
             'Valide l'état de sortie
-            If (res.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Succeed) Then
+            If (res.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 'Fermeture si erreur
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 
@@ -457,7 +457,7 @@ Friend Class AU4x8101
                 result.Message = Resources.GetStringValue("Html_Response_SRF")
                 'Fermeture si erreur
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Succeed)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             'Vérification du dossier d'enregistrement du classeur
             If Paths.encodePath(Paths.formatLocalSkyDrivePath(myWorkBook.Path, Resources, "")).ToLower <> Paths(Resources).ToLower Then
@@ -470,7 +470,7 @@ Friend Class AU4x8101
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 'Fermeture si erreur
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Succeed)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
 
@@ -483,7 +483,7 @@ Friend Class AU4x8101
                 result.Message = Resources.GetStringValue("Html_Response_C")
                 'Fermeture si erreur
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Succeed)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
 
@@ -519,7 +519,7 @@ Friend Class AU4x8101
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
 
                 'Envoi du fichier et du score à la sortie.
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Succeed)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             Else
                 'Affichage de la réussite de l'unité d'exécution.
@@ -571,7 +571,7 @@ WellDone:
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
 
         'Renvoi de l'objet res 
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Succeed)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -598,16 +598,16 @@ WellDone:
             Dim res As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Resources)
 
             'Verifie si le traitement est correct
-            If (res.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Succeed) Then
+            If (res.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 'Verifie si une erreur est retournée
-                If (res.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Fail) Then
+                If (res.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko) Then
                     'Essaie de fermer les fichiers ouverts par l'utilisateur
                     Dim myResCloseAllFiles As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     ' Closing the files is attempted only when the common tasks report Fail.
                     ' If that close also fails, its own state is returned instead of the
                     ' original one. Other non-Succeed states return at once without closing
                     ' anything.
-                    If myResCloseAllFiles.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Succeed Then
+                    If myResCloseAllFiles.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         'Fermeture si erreur
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return myResCloseAllFiles
@@ -624,7 +624,7 @@ WellDone:
             res = My.Component.PreTest.IsInEditMode(Resources)
 
             'Valide l'état de sortie
-            If (res.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Succeed) Then
+            If (res.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 'Fermeture si erreur
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
 
@@ -647,7 +647,7 @@ WellDone:
             ' All other workbooks must be closed before the settings are restored. If any
             ' remain, the method returns here, so the user parameters are not restored and the
             ' process is not closed on this path.
-            If (res.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Succeed) Then
+            If (res.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 'Fermeture si erreur
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 'Renvoi de l'objet res
@@ -663,7 +663,7 @@ WellDone:
             Dim myResCloseAllFilesList As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
             ' The process is closed by its Id only after every close step above has succeeded.
             ' A failure here returns first and leaves the process running.
-            If myResCloseAllFilesList.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Succeed Then
+            If myResCloseAllFilesList.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Fermeture si erreur
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 'La fermeture est mauvaise

@@ -62,7 +62,7 @@ Friend Class AU4x8102
             'Vérifie si l'application est démarrée...
             Dim result As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.PreInit.IsValidApplication(Resources)
             ' Returning here skips the common tasks and the saving of user parameters.
-            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 FinTrace(Me.GetType.ToString, "PreInit")
                 Return result
@@ -198,7 +198,7 @@ Friend Class AU4x8102
 
             'Tâches qui sont les mêmes pour toutes les unités d'exécution
             Dim result As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks(Resources)
-            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
@@ -208,13 +208,13 @@ Friend Class AU4x8102
 
             'Vérifie que le document est en mode création
             result = My.Component.PreTest.IsInEditMode(Resources)
-            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
 
             result = My.Component.PreTest.IsWorkBookHide(Resources, "")
-            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
@@ -264,7 +264,7 @@ Friend Class AU4x8102
                 FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
                 ' This still returns OK, because the ready state means the test ran. The pass or
                 ' fail outcome is carried by result.Score.
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             Else
                 result.Score = 100
@@ -291,7 +291,7 @@ Friend Class AU4x8102
         ' Only the score-100 path reaches this point. The score-0 path returns earlier with its
         ' own trace.
         FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 #End Region
 
@@ -305,13 +305,13 @@ Friend Class AU4x8102
 
             'Tâches qui sont les mêmes pour toutes les unités d'exécution
             Dim resultAU As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Resources)
-            If resultAU.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If resultAU.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only a KO state triggers closing every file in the working and template folders.
                 ' Other non-OK states are returned without closing anything.
-                If resultAU.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.KO Then
+                If resultAU.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim AU101Result As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     ' If closing fails, its state is returned instead of the original KO.
-                    If AU101Result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+                    If AU101Result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         FinTrace(Me.GetType.ToString, "TestComplete")
                         Return AU101Result
                     End If
@@ -323,7 +323,7 @@ Friend Class AU4x8102
             'Vérifie que le document est en mode création
             resultAU = My.Component.PreTest.IsInEditMode(Resources)
             ' Returning here leaves the working file open and the user parameters unrestored.
-            If resultAU.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If resultAU.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "TestComplete")
                 Return resultAU
             End If
@@ -335,7 +335,7 @@ Friend Class AU4x8102
             resultAU = My.Component.TestComplete.CloseOtherFiles(Resources)
             ' A failure here returns before RestoreUserParameters, so the learner's saved settings
             ' are not put back.
-            If resultAU.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If resultAU.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "TestComplete")
                 Return resultAU
             End If

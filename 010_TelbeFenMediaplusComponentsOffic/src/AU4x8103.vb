@@ -95,7 +95,7 @@ Friend Class AU4x8103 : Inherits AssignedUnitModel
             Dim riReadyState As AssignedUnit.ReadyState = My.Component.PreInit.IsValidApplication(Me.Resources)
 
             ' An application that is not ready ends PreInit before userParameters is saved.
-            If riReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If riReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return riReadyState
@@ -302,7 +302,7 @@ Friend Class AU4x8103 : Inherits AssignedUnitModel
             ' Each check returns the first state that is not Ready, so later checks never run.
             ' GetWorkBook must come before every check that uses loWb, because it fills loWb
             ' through its argument.
-            If riReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If riReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return riReadyState
@@ -314,7 +314,7 @@ Friend Class AU4x8103 : Inherits AssignedUnitModel
             ' Détection du mode "Edition" 
             riReadyState = My.Component.PreTest.IsInEditMode(Me.Resources)
 
-            If riReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If riReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return riReadyState
@@ -323,7 +323,7 @@ Friend Class AU4x8103 : Inherits AssignedUnitModel
             ' Récupération de la WorkBook
             riReadyState = My.Component.PreTest.GetWorkBook(Me.Resources, loWb, Me.Paths.WorkingFile(Me.Resources, CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1")), Me.Paths)
 
-            If riReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If riReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return riReadyState
@@ -332,7 +332,7 @@ Friend Class AU4x8103 : Inherits AssignedUnitModel
             ' Vérification afin de s'assurer que le Workbook n'est pas caché
             riReadyState = My.Component.PreTest.IsWorkBookHide(Me.Resources, CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
 
-            If riReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If riReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return riReadyState
@@ -341,7 +341,7 @@ Friend Class AU4x8103 : Inherits AssignedUnitModel
             ' Vérification que le Workbook est actif
             riReadyState = My.Component.PreTest.IsWorkBookActive(Me.Resources, loWb)
 
-            If riReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If riReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return riReadyState
@@ -350,7 +350,7 @@ Friend Class AU4x8103 : Inherits AssignedUnitModel
             ' Vérification que le nombre de feuilles de calcul pour le Workbook en cours est OK
             riReadyState = My.Component.PreTest.IsSheetNumberOK(Me.Resources, loWb, Me.workbookManager.SheetsCount)
 
-            If riReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If riReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return riReadyState
@@ -359,7 +359,7 @@ Friend Class AU4x8103 : Inherits AssignedUnitModel
             ' Vérification que le nom des feuilles de calcul pour le Workbook en cours est OK
             riReadyState = My.Component.PreTest.IsSheetsNameOK(Me.Resources, loWb, Me.workbookManager.SheetsNames)
 
-            If riReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If riReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return riReadyState
@@ -368,7 +368,7 @@ Friend Class AU4x8103 : Inherits AssignedUnitModel
             ' Vérification que la Workbook active renferme les commentaires attendus
             riReadyState = My.Component.PreTest.IsCommentOK(CType(Me.Resources, V1.ResourceManager), loWb, Me.workbookManager.CommentCells)
 
-            If riReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If riReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return riReadyState
@@ -433,7 +433,7 @@ Friend Class AU4x8103 : Inherits AssignedUnitModel
                 result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_SRF")
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Cellule active différente de la cellule attendue
@@ -443,7 +443,7 @@ Friend Class AU4x8103 : Inherits AssignedUnitModel
                 result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_B")
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' This is reached only when both the active sheet and the active cell match.
@@ -472,7 +472,7 @@ Friend Class AU4x8103 : Inherits AssignedUnitModel
 
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
 
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -491,13 +491,13 @@ Friend Class AU4x8103 : Inherits AssignedUnitModel
             ' Vérifie si la version d'IE est correcte
             loReadyState = My.Component.TestComplete.CommonTasks(Me.Resources)
 
-            If loReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If loReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On Warning, files in the platform folders are closed before the warning is
                 ' returned. If that close is not Ready, its own state replaces the warning.
-                If loReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Warning Then
+                If loReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     ' Arret des échanges si erreur lors de la création du script en mode Archive (arret de la lesson) (TFS 6471/6475)
                     Dim poReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Resources), Me.Resources)
-                    If poReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                    If poReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return poReadyState
                     End If
@@ -509,7 +509,7 @@ Friend Class AU4x8103 : Inherits AssignedUnitModel
             ' Détection du mode "Edition" 
             loReadyState = My.Component.PreTest.IsInEditMode(Me.Resources)
 
-            If loReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If loReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return loReadyState
             End If
@@ -522,7 +522,7 @@ Friend Class AU4x8103 : Inherits AssignedUnitModel
             loReadyState = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
             ' A state that is not Ready here returns before RestoreUserParameters. In that case
             ' the saved user settings are not restored.
-            If loReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If loReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return loReadyState
             End If
@@ -534,7 +534,7 @@ Friend Class AU4x8103 : Inherits AssignedUnitModel
             loReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Resources), Me.Resources)
             ' This runs after the user settings have been restored, so a failure here still leaves
             ' them restored.
-            If loReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If loReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return loReadyState
             End If

@@ -59,7 +59,7 @@ Friend Class AU4x8106
                Dim tmpRState As ReadyState = My.Component.PreInit.IsValidApplication(Me.Resources)
                ' If the application is not ready, its state is returned as is, and the common
                ' tasks and the settings save are skipped.
-               If tmpRState.ReadyState <> ReadyState.EnuReadyState.PREINIT_OK Then
+               If tmpRState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                    TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                    Return tmpRState
                End If
@@ -225,7 +225,7 @@ Friend Class AU4x8106
            Try
                'Tâches communes
                rState = My.Component.PreTest.CommonTasks(Me.Resources)
-               If rState.ReadyState <> ReadyState.EnuReadyState.PRETEST_OK Then
+               If rState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                    TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                    Return rState
                End If
@@ -235,49 +235,49 @@ Friend Class AU4x8106
 
                'Verification que l'application est en mode Edition
                rState = My.Component.PreTest.IsInEditMode(Me.Resources)
-               If rState.ReadyState <> ReadyState.EnuReadyState.PRETEST_OK Then
+               If rState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                    TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                    Return rState
                End If
 
                'Verification que le classeur est ouvert
                rState = My.Component.PreTest.GetWorkBook(Me.Resources, monClasseurTest, Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Me.Paths)
-               If rState.ReadyState <> ReadyState.EnuReadyState.PRETEST_OK Then
+               If rState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                    TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                    Return rState
                End If
 
                'Verification que le classeur n'est pas masqué
                rState = My.Component.PreTest.IsWorkBookHide(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1"))
-               If rState.ReadyState <> ReadyState.EnuReadyState.PRETEST_OK Then
+               If rState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                    TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                    Return rState
                End If
 
                'Verification que le classeur est actif 
                rState = My.Component.PreTest.IsWorkBookActive(Me.Resources, monClasseurTest)
-               If rState.ReadyState <> ReadyState.EnuReadyState.PRETEST_OK Then
+               If rState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                    TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                    Return rState
                End If
 
                'Verifier le nombre de feuilles du classeur
                rState = My.Component.PreTest.IsSheetNumberOK(Me.Resources, monClasseurTest, Me.workbookManager.SheetsCount)
-               If rState.ReadyState <> ReadyState.EnuReadyState.PRETEST_OK Then
+               If rState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                    TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                    Return rState
                End If
 
                'Verifier les noms des feuilles du classeur
                rState = My.Component.PreTest.IsSheetsNameOK(Me.Resources, monClasseurTest, Me.workbookManager.SheetsNames)
-               If rState.ReadyState <> ReadyState.EnuReadyState.PRETEST_OK Then
+               If rState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                    TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                    Return rState
                End If
 
                'Verifier les commentaires du classeur
                rState = My.Component.PreTest.IsCommentOK(Me.Resources, monClasseurTest, Me.workbookManager.CommentCells)
-               If rState.ReadyState <> ReadyState.EnuReadyState.PRETEST_OK Then
+               If rState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                    TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                    Return rState
                End If
@@ -285,7 +285,7 @@ Friend Class AU4x8106
                ' This check runs last. It expands and collapses the Undo dropdown, and it only
                ' runs once the workbook, its sheets and its comments have passed.
                rState = ModifiedWorkbook(Me.Resources)
-               If rState.ReadyState <> ReadyState.EnuReadyState.PRETEST_OK Then
+               If rState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                    TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                    Return rState
                End If
@@ -326,7 +326,7 @@ Friend Class AU4x8106
                    result.Score = 0
                    result.Message = Me.Resources.GetStringValue("Html_Response_SRF")
                    TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                   Return New ReadyState(ReadyState.EnuReadyState.TEST_OK)
+                   Return New ReadyState(ReadyState.EnuReadyState.Ok)
                End If
 
 
@@ -345,7 +345,7 @@ Friend Class AU4x8106
            End Try
 
            TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-           Return New ReadyState(ReadyState.EnuReadyState.TEST_OK)
+           Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
        End Function
 
@@ -362,12 +362,12 @@ Friend Class AU4x8106
 
                ' Vérifie le mode lecture dans un environnement autre que la Plateforme Web JALRALOR-Lab
                rState = My.Component.TestComplete.CommonTasks(Me.Resources)
-               If rState.ReadyState <> ReadyState.EnuReadyState.TESTCOMPLETE_OK Then
+               If rState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                    ' Only this error closes the files before returning. Any other failed state
                    ' returns with the files left open.
-                   If rState.ReadyState = ReadyState.EnuReadyState.TESTCOMPLETE_COMMON_TASK_ERROR_WITHOUT_CORRECTION Then
+                   If rState.ReadyState = ReadyState.EnuReadyState.Ko Then
                        rState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-                       If rState.ReadyState <> ReadyState.EnuReadyState.TESTCOMPLETE_OK Then
+                       If rState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                            TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                            Return rState
                        End If
@@ -379,7 +379,7 @@ Friend Class AU4x8106
                ' IsInEditMode comes from the PreTest helpers, so its result is compared with
                ' PRETEST_OK rather than TESTCOMPLETE_OK.
                rState = My.Component.PreTest.IsInEditMode(Me.Resources)
-               If rState.ReadyState <> ReadyState.EnuReadyState.PRETEST_OK Then
+               If rState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                    TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                    Return rState
                End If
@@ -391,7 +391,7 @@ Friend Class AU4x8106
                rState = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
                ' Returning here skips the restore below, so the saved settings are restored only
                ' when closing the other files succeeds.
-               If rState.ReadyState <> ReadyState.EnuReadyState.TESTCOMPLETE_OK Then
+               If rState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                    TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                    Return rState
                End If
@@ -401,7 +401,7 @@ Friend Class AU4x8106
 
                'Fermer autres classeurs
                rState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-               If rState.ReadyState <> ReadyState.EnuReadyState.TESTCOMPLETE_OK Then
+               If rState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                    TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                    Return rState
                End If
@@ -463,7 +463,7 @@ Friend Class AU4x8106
                ' with the warning.
                If xlExcelApp Is Nothing Then
                    TraceHelp.FinTrace(Me.GetType.ToString, "ModifiedWorkbook", "KO")
-                   Return New ReadyState(ReadyState.EnuReadyState.PRETEST_KO, message)
+                   Return New ReadyState(ReadyState.EnuReadyState.ShowMessageAndStartPreTestAgain, message)
                End If
 
                ' Recherche du ruban au sein de l'Explorer Excel.
@@ -510,7 +510,7 @@ Friend Class AU4x8106
                        undoBtn = GetChild(xlRibbon, qatUndo, "NetUIRibbonButton", ControlType.Button)
                        If Not undoBtn.Current.HelpText.Contains(Tools.ResourceManager.GetQatCantUndo(My.Component.ApplicationManager.GetUILanguage)) And _
                            Not undoBtn.Current.HelpText.Contains(Tools.ResourceManager.GetQatLastAction(My.Component.ApplicationManager.GetUILanguage)) Then
-                           Return New ReadyState(ReadyState.EnuReadyState.PRETEST_KO, message)
+                           Return New ReadyState(ReadyState.EnuReadyState.ShowMessageAndStartPreTestAgain, message)
                        End If
                    End If
                End If
@@ -537,15 +537,15 @@ Friend Class AU4x8106
                    ' with the warning message.
                    If coll.Count > 1 Then
                        TraceHelp.FinTrace(Me.GetType.ToString, "ModifiedWorkbook", "ShowDialogAndStartAgain")
-                       Return New ReadyState(ReadyState.EnuReadyState.PRETEST_KO, message)
+                       Return New ReadyState(ReadyState.EnuReadyState.ShowMessageAndStartPreTestAgain, message)
                    ElseIf coll.Count = 1 AndAlso current <> Tools.ResourceManager.GetQatLastAction(My.Component.ApplicationManager.GetUILanguage) Then
                        TraceHelp.FinTrace(Me.GetType.ToString, "ModifiedWorkbook", "ShowDialogAndStartAgain")
-                       Return New ReadyState(ReadyState.EnuReadyState.PRETEST_KO, message)
+                       Return New ReadyState(ReadyState.EnuReadyState.ShowMessageAndStartPreTestAgain, message)
                    End If
                End If
                TraceHelp.FinTrace(Me.GetType.ToString, "ModifiedWorkbook", "Ok")
 
-               Return New ReadyState(ReadyState.EnuReadyState.PRETEST_OK)
+               Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
            Catch WinAppEx As WindowsApplicationException
                TraceHelp.FinTrace(Me.GetType.ToString, "ModifiedWorkbook")

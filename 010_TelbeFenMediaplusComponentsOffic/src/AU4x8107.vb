@@ -91,7 +91,7 @@ Friend Class AU4x8107
             Dim checkResult As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.PreInit.IsValidApplication(Resources)
             ' A non-Ready result is returned as is, skipping the common tasks, the saving of
             ' user settings and MyBase.PreInit.
-            If checkResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If checkResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return checkResult
             End If
@@ -260,7 +260,7 @@ Friend Class AU4x8107
         Try
             'Tâches Communes
             readyStateResult = My.Component.PreTest.CommonTasks(Resources)
-            If readyStateResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyStateResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyStateResult
             End If
@@ -268,48 +268,48 @@ Friend Class AU4x8107
             My.Component.ApplicationManager.Activate()
             'Test de l'enrigstrement
             readyStateResult = My.Component.PreTest.IsInEditMode(Resources)
-            If readyStateResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyStateResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyStateResult
             End If
             'Test Fichier Utilisateur
             readyStateResult = My.Component.PreTest.GetWorkBook(Resources, Wkb, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If readyStateResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyStateResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyStateResult
             End If
 
             'Vérifie si le classeur est masqué
             readyStateResult = My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
-            If readyStateResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyStateResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyStateResult
             End If
 
             'Vérifie si le classeur est actif
             readyStateResult = My.Component.PreTest.IsWorkBookActive(Resources, Wkb)
-            If readyStateResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyStateResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyStateResult
             End If
 
             'Verifie le nombre de feuilles dans CDP
             readyStateResult = My.Component.PreTest.IsSheetNumberOK(Resources, Wkb, workbookManager.SheetsCount)
-            If readyStateResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyStateResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyStateResult
             End If
 
             'Verifie le nom des feuilles dans CDP
             readyStateResult = My.Component.PreTest.IsSheetsNameOK(Resources, Wkb, workbookManager.SheetsNames)
-            If readyStateResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyStateResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyStateResult
             End If
 
             'Verifie si une feuille est en mode active
             readyStateResult = My.Component.PreTest.IsSheetActive(Resources, Wkb.Sheets(1))
-            If readyStateResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyStateResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyStateResult
             End If
@@ -320,14 +320,14 @@ Friend Class AU4x8107
                             workbookManager.CellsReferenceText, _
                             My.Component.PreTest.ValueType.TEXT)
 
-            If readyStateResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyStateResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyStateResult
             End If
 
             'Verification des commentaires
             readyStateResult = My.Component.PreTest.IsCommentOK(Resources, Wkb, workbookManager.CommentCells)
-            If readyStateResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyStateResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyStateResult
             End If
@@ -373,7 +373,7 @@ Friend Class AU4x8107
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
                 ' A failed attempt still returns Ready. The failure is carried by Score and
                 ' Message, not by the state, and the "OK" trace at the end is skipped.
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             result.Score = 100
             result.Message = Resources.HtmlWellDone
@@ -395,7 +395,7 @@ Friend Class AU4x8107
         ' Reached only when the width check passes.
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "OK")
 
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     ''' <summary>
@@ -411,13 +411,13 @@ Friend Class AU4x8107
         Try
             'Tâches Communes
             Dim readyStateResult As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Resources)
-            If readyStateResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyStateResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only the Making state closes the files in the working and template folders
                 ' before returning. If that close fails, its own state is returned in place of
                 ' the original. Other non-Ready states return without closing anything.
-                If (readyStateResult.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Making) Then
+                If (readyStateResult.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko) Then
                     Dim closeResult As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If closeResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                    If closeResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return closeResult
                     End If
@@ -427,7 +427,7 @@ Friend Class AU4x8107
             End If
             'Test de l'enrigstrement
             readyStateResult = My.Component.PreTest.IsInEditMode(Resources)
-            If readyStateResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyStateResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return readyStateResult
             End If
@@ -438,7 +438,7 @@ Friend Class AU4x8107
             ' If this returns non-Ready, the user settings are not restored and the remaining
             ' files are not closed.
             readyStateResult = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If readyStateResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyStateResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return readyStateResult
             End If
@@ -448,7 +448,7 @@ Friend Class AU4x8107
 
             readyStateResult = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
 
-            If readyStateResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyStateResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return readyStateResult
             End If

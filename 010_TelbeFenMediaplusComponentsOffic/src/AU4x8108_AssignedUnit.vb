@@ -37,7 +37,7 @@ Partial Friend Class AU4x8108
 			Dim oReadyState As ReadyState = My.Component.PreInit.IsValidApplication(Resources)
 			' Returning here skips SaveUserParameters, so userParameters stays Nothing, and
 			' TestComplete later passes that field to RestoreUserParameters.
-			If oReadyState.ReadyState <> ReadyState.EnuReadyState.OK Then
+			If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				' End of the trace of the Assigned Unit
 				Tools.TraceHelp.FinTrace(Me.[GetType]().ToString(), "PreInit")
 				Return oReadyState
@@ -234,7 +234,7 @@ Partial Friend Class AU4x8108
 			' Checks run in a fixed order, and the first non-OK state is returned as is. The
 			' later checks and base PreTest are then skipped.
 			oReadyState = My.Component.PreTest.CommonTasks(Resources)
-			If oReadyState.ReadyState <> ReadyState.EnuReadyState.OK Then
+			If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.[GetType]().ToString(), "PreTest")
 				Return oReadyState
 			End If
@@ -244,49 +244,49 @@ Partial Friend Class AU4x8108
 
 			'check if the user is in edit mode
 			oReadyState = My.Component.PreTest.IsInEditMode(Resources)
-			If oReadyState.ReadyState <> ReadyState.EnuReadyState.OK Then
+			If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.[GetType]().ToString(), "PreTest")
 				Return oReadyState
 			End If
 
 			'retrieve the reference to the active workbook 
 			oReadyState = Me.GetWorkBook108(Resources, workbook, Resources.GetStringValue("File_DestinationName_1"))
-			If oReadyState.ReadyState <> ReadyState.EnuReadyState.OK Then
+			If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.[GetType]().ToString(), "PreTest")
 				Return oReadyState
 			End If
 
 			'Check if the file is visible
 			oReadyState = My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
-			If oReadyState.ReadyState <> ReadyState.EnuReadyState.OK Then
+			If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.[GetType]().ToString(), "PreTest")
 				Return oReadyState
 			End If
 
 			'Check if the file is active
 			oReadyState = My.Component.PreTest.IsWorkBookActive(Resources, workbook)
-			If oReadyState.ReadyState <> ReadyState.EnuReadyState.OK Then
+			If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.[GetType]().ToString(), "PreTest")
 				Return oReadyState
 			End If
 
 			'Check if the user adds a sheet in the classeur
 			oReadyState = My.Component.PreTest.IsSheetNumberOK(Resources, workbook, workbookManager.SheetsCount)
-			If oReadyState.ReadyState <> ReadyState.EnuReadyState.OK Then
+			If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.[GetType]().ToString(), "PreTest")
 				Return oReadyState
 			End If
 
 			'check if the user adds  change the name of the sheet in the classeur 
 			oReadyState = My.Component.PreTest.IsSheetsNameOK(Resources, workbook, workbookManager.SheetsNames)
-			If oReadyState.ReadyState <> ReadyState.EnuReadyState.OK Then
+			If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.[GetType]().ToString(), "PreTest")
 				Return oReadyState
 			End If
 
 			'check if the user doesn't delete the comment 
 			oReadyState = My.Component.PreTest.IsCommentOK(Resources, workbook, workbookManager.CommentCells)
-			If oReadyState.ReadyState <> ReadyState.EnuReadyState.OK Then
+			If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.[GetType]().ToString(), "PreTest")
 				Return oReadyState
 			End If
@@ -331,7 +331,7 @@ Partial Friend Class AU4x8108
 				Tools.TraceHelp.FinTrace(Me.[GetType]().ToString(), "Test", "Html_Response_SRF")
 				' A score of 0 is still an OK ready state: failing the exercise is a result,
 				' not an error.
-				Return New ReadyState(ReadyState.EnuReadyState.OK)
+				Return New ReadyState(ReadyState.EnuReadyState.Ok)
 			End If
 
 
@@ -349,7 +349,7 @@ Partial Friend Class AU4x8108
 			Throw insException
 		End Try
 		Tools.TraceHelp.FinTrace(Me.[GetType]().ToString(), "Test", "Ok")
-		Return New ReadyState(ReadyState.EnuReadyState.OK)
+		Return New ReadyState(ReadyState.EnuReadyState.Ok)
 	End Function
 
 
@@ -362,12 +362,12 @@ Partial Friend Class AU4x8108
 			' a failure there takes precedence. Any other non-OK state is returned without
 			' closing. On this path RestoreUserParameters is never reached.
 			oReadyState = My.Component.TestComplete.CommonTasks(Resources)
-			If oReadyState.ReadyState <> ReadyState.EnuReadyState.OK Then
+			If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				'close all files in the jalralor files folders
-				If oReadyState.ReadyState = ReadyState.EnuReadyState.KO Then
+				If oReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
 					'close all files in System Folder
 					Dim readyState1 As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-					If readyState1.ReadyState <> ReadyState.EnuReadyState.OK Then
+					If readyState1.ReadyState <> ReadyState.EnuReadyState.Ok Then
 						Tools.TraceHelp.FinTrace(Me.[GetType]().ToString(), "TestComplete")
 						Return readyState1
 					End If
@@ -380,7 +380,7 @@ Partial Friend Class AU4x8108
 
 			'check if the user is in edit mode
 			oReadyState = My.Component.PreTest.IsInEditMode(Resources)
-			If oReadyState.ReadyState <> ReadyState.EnuReadyState.OK Then
+			If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.[GetType]().ToString(), "TestComplete")
 				Return oReadyState
 			End If
@@ -393,7 +393,7 @@ Partial Friend Class AU4x8108
 			oReadyState = My.Component.TestComplete.CloseOtherFiles(Resources)
 			' Runs after the working file has been closed. A non-OK state here returns before
 			' the user's settings are restored.
-			If oReadyState.ReadyState <> ReadyState.EnuReadyState.OK Then
+			If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.[GetType]().ToString(), "TestComplete")
 				Return oReadyState
 			End If
@@ -405,7 +405,7 @@ Partial Friend Class AU4x8108
 			oReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
 			' By now the user's settings are already restored, so a non-OK state returned here
 			' leaves them restored.
-			If oReadyState.ReadyState <> ReadyState.EnuReadyState.OK Then
+			If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.[GetType]().ToString(), "TestComplete")
 				Return oReadyState
 			End If

@@ -66,6 +66,6 @@ Partial Friend Class AU4x8108
         End Try
 
         Tools.TraceHelp.FinTrace(Me.[GetType]().ToString(), "GetWorkBook108", "Ok")
-        Return New ReadyState(ReadyState.EnuReadyState.OK)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
     End Function
 End Class

@@ -72,13 +72,13 @@ Friend Class AU4x8110
             '     Déclaration des variables locales
             '     -----------------------------------------------------
 
-            Dim objAU101 As TelbeFen.Mediaplus.Components.Office.V2016.Excel.My.Component.PreInit.AU101 = Nothing
+            Dim objAU101 As TelbeFen.Mediaplus.Components.Office.V2016.Excel.AssignedUnits.My.Component.PreInit.AU101 = Nothing
 
             ' If the application check fails, the method returns before CommonTasks and before the
             ' user parameters are saved. userParameters is assigned only once every earlier step
             ' has passed.
             objValidateApplication = My.Component.PreInit.IsValidApplication(Me.Resources)
-            If objValidateApplication.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If objValidateApplication.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2016.Excel.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, ProcTrace.PREINIT)
                 Return objValidateApplication
             End If
@@ -295,7 +295,7 @@ Friend Class AU4x8110
             objEtatCourant = My.Component.PreTest.CommonTasks(Resources)
             ' Each check returns the first non-OK state at once, so the later checks do not run.
             ' The order matters: GetWorkBook must succeed before any check that uses objWorkbook.
-            If objEtatCourant.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If objEtatCourant.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2016.Excel.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, ProcTrace.PRETEST)
                 Return objEtatCourant
             End If
@@ -310,7 +310,7 @@ Friend Class AU4x8110
             ' Est dans le mode édition 
             '   -----------------------------------------------------
             objEtatCourant = My.Component.PreTest.IsInEditMode(Resources)
-            If objEtatCourant.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If objEtatCourant.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2016.Excel.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, ProcTrace.PRETEST)
                 Return objEtatCourant
 
@@ -321,7 +321,7 @@ Friend Class AU4x8110
             '     -----------------------------------------------------
 
             objEtatCourant = My.Component.PreTest.GetWorkBook(Resources, objWorkbook, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If objEtatCourant.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If objEtatCourant.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2016.Excel.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, ProcTrace.PRETEST)
                 Return objEtatCourant
             End If
@@ -332,7 +332,7 @@ Friend Class AU4x8110
             '     -----------------------------------------------------
 
             objEtatCourant = My.Component.PreTest.IsWorkBookHide(Me.Resources, Resources.GetStringValue("File_DestinationName_1"))
-            If objEtatCourant.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If objEtatCourant.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2016.Excel.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, ProcTrace.PRETEST)
                 Return objEtatCourant
             End If
@@ -343,7 +343,7 @@ Friend Class AU4x8110
             '     -----------------------------------------------------
 
             objEtatCourant = My.Component.PreTest.IsWorkBookActive(Me.Resources, objWorkbook)
-            If objEtatCourant.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If objEtatCourant.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2016.Excel.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, ProcTrace.PRETEST)
                 Return objEtatCourant
             End If
@@ -353,7 +353,7 @@ Friend Class AU4x8110
             '     Vérifie que le workbook a le nombre d'onglet attendu
             '     -----------------------------------------------------
             objEtatCourant = My.Component.PreTest.IsSheetNumberOK(Me.Resources, objWorkbook, workbookManager.SheetsCount)
-            If objEtatCourant.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If objEtatCourant.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2016.Excel.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, ProcTrace.PRETEST)
                 Return objEtatCourant
             End If
@@ -362,7 +362,7 @@ Friend Class AU4x8110
             '     Vérifie que le workbook a les noms d'onglets attendus
             '     -----------------------------------------------------
             objEtatCourant = My.Component.PreTest.IsSheetsNameOK(Me.Resources, objWorkbook, workbookManager.SheetsNames)
-            If objEtatCourant.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If objEtatCourant.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2016.Excel.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, ProcTrace.PRETEST)
                 Return objEtatCourant
             End If
@@ -372,7 +372,7 @@ Friend Class AU4x8110
             '     Verifie si la feuille est active
             '     -----------------------------------------------------
             objEtatCourant = My.Component.PreTest.IsSheetActive(Resources, CType(objWorkbook.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet))
-            If objEtatCourant.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If objEtatCourant.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2016.Excel.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, ProcTrace.PRETEST)
                 Return objEtatCourant
             End If
@@ -382,7 +382,7 @@ Friend Class AU4x8110
             '     Vérifie que les commentaires on été ajouté
             '     -----------------------------------------------------
             objEtatCourant = My.Component.PreTest.IsCommentOK(resources, objWorkbook, workbookManager.CommentCells)
-            If objEtatCourant.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If objEtatCourant.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2016.Excel.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, ProcTrace.PRETEST)
                 Return objEtatCourant
             End If
@@ -391,7 +391,7 @@ Friend Class AU4x8110
             '     Cellules non fusionnées
             '     -----------------------------------------------------
             objEtatCourant = My.Component.PreTest.IsValidCell(Resources, CType(objWorkbook.Sheets.Item(1), Microsoft.Office.Interop.Excel.Worksheet), New String() {"B5:C5"})
-            If objEtatCourant.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If objEtatCourant.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2016.Excel.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, ProcTrace.PRETEST)
                 Return objEtatCourant
             End If
@@ -400,7 +400,7 @@ Friend Class AU4x8110
             '     Le type de cellule doit être de type "Double"
             '     -----------------------------------------------------
             objEtatCourant = My.Component.PreTest.TypeCellsOk(resources, CType(objWorkbook.Sheets.Item(1), Microsoft.Office.Interop.Excel.Worksheet), New String() {"B5:C5"}, "Double", False)
-            If objEtatCourant.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If objEtatCourant.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2016.Excel.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, ProcTrace.PRETEST)
                 Return objEtatCourant
             End If
@@ -458,7 +458,7 @@ Friend Class AU4x8110
 
                 TelbeFen.Mediaplus.Components.Office.V2016.Excel.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, ProcTrace.TEST, "Html_Response_C")
 
-                Return New TelbeFen.Mediaplus.Client.plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New TelbeFen.Mediaplus.Client.plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             End If
 
@@ -471,7 +471,7 @@ Friend Class AU4x8110
 
                 TelbeFen.Mediaplus.Components.Office.V2016.Excel.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, ProcTrace.TEST, "Html_Response_SRF")
 
-                Return New TelbeFen.Mediaplus.Client.plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New TelbeFen.Mediaplus.Client.plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             End If
 
@@ -485,7 +485,7 @@ Friend Class AU4x8110
 
                 TelbeFen.Mediaplus.Components.Office.V2016.Excel.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, ProcTrace.TEST, "Html_Response_B")
 
-                Return New TelbeFen.Mediaplus.Client.plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New TelbeFen.Mediaplus.Client.plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             End If
 
@@ -498,7 +498,7 @@ Friend Class AU4x8110
                 result.Message = Me.Resources.GetStringValue("Html_Response_C")
 
                 TelbeFen.Mediaplus.Components.Office.V2016.Excel.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, ProcTrace.TEST, "Html_Response_C")
-                Return New TelbeFen.Mediaplus.Client.plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New TelbeFen.Mediaplus.Client.plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             '     -----------------------------------------------------
@@ -516,7 +516,7 @@ Friend Class AU4x8110
                 result.Message = Me.Resources.GetStringValue("Html_Response_D")
 
                 TelbeFen.Mediaplus.Components.Office.V2016.Excel.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, ProcTrace.TEST, "Html_Response_D")
-                Return New TelbeFen.Mediaplus.Client.plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New TelbeFen.Mediaplus.Client.plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             '     -----------------------------------------------------
@@ -549,7 +549,7 @@ Friend Class AU4x8110
 
 
         TelbeFen.Mediaplus.Components.Office.V2016.Excel.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, ProcTrace.TEST, "Ok")
-        Return New TelbeFen.Mediaplus.Client.plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK)
+        Return New TelbeFen.Mediaplus.Client.plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 #End Region
@@ -566,14 +566,14 @@ Friend Class AU4x8110
             '     -----------------------------------------------------
             Dim objEtat As Client.Plugin.Base.AssignedUnit.ReadyState
             objEtat = My.Component.TestComplete.CommonTasks(Me.Resources)
-            If objEtat.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If objEtat.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' A CRITICAL state closes every file in the working and template folders before
                 ' returning. If that cleanup itself fails, its state is returned instead of the
                 ' original one. Other non-OK states return without any closing.
-                If objEtat.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.CRITICAL Then
+                If objEtat.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim objEtatCourant As Client.Plugin.Base.AssignedUnit.ReadyState
                     objEtatCourant = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Resources)
-                    If objEtatCourant.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+                    If objEtatCourant.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TelbeFen.Mediaplus.Components.Office.V2016.Excel.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, ProcTrace.TESTCOMPLETE)
                         Return objEtatCourant
                     End If
@@ -588,7 +588,7 @@ Friend Class AU4x8110
             ' Est dans le mode édition 
             '  -----------------------------------------------------------
             objEtat = My.Component.PreTest.IsInEditMode(Me.Resources)
-            If objEtat.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If objEtat.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2016.Excel.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, ProcTrace.TESTCOMPLETE)
                 Return objEtat
             End If
@@ -607,7 +607,7 @@ Friend Class AU4x8110
             ' A non-OK state returned here means the settings are not restored and the folder
             ' sweep is skipped.
             objEtatReady = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If objEtatReady.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If objEtatReady.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2016.Excel.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, ProcTrace.TESTCOMPLETE)
                 Return objEtatReady
             End If
@@ -625,7 +625,7 @@ Friend Class AU4x8110
             ' This final sweep of both folders runs after the settings are restored, and its
             ' non-OK state is returned as is.
             objEtatCurrent = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Resources)
-            If objEtatCurrent.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If objEtatCurrent.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2016.Excel.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, ProcTrace.TESTCOMPLETE)
                 Return objEtatCurrent
             End If

@@ -56,7 +56,7 @@ Friend Class AU4x8111
         Try
 
             oReadyState = My.Component.PreInit.IsValidApplication(Me.Resources)
-            If (oReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If (oReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return oReadyState
             End If
@@ -203,7 +203,7 @@ Friend Class AU4x8111
         Try
             'Activation de l'Application
             result = My.Component.PreTest.CommonTasks(Me.Resources)
-            If (result.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If (result.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return result
             End If
@@ -213,63 +213,63 @@ Friend Class AU4x8111
 
             'Tester que l'environnement est en mode Edition
             result = My.Component.PreTest.IsInEditMode(Me.Resources)
-            If (result.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If (result.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return result
             End If
 
             'Recupéere le Classeur
             result = My.Component.PreTest.GetWorkBook(Me.Resources, workBook, Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Me.Paths)
-            If (result.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If (result.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return result
             End If
 
             'Verifier si le Classeur est ouvert et invisible
             result = My.Component.PreTest.IsWorkBookHide(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1"))
-            If (result.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If (result.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return result
             End If
 
             'verifier si le classeur est actif
             result = My.Component.PreTest.IsWorkBookActive(Me.Resources, workBook)
-            If (result.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If (result.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return result
             End If
 
             'Vérification du nombre de feuilles du classeur
             result = My.Component.PreTest.IsSheetNumberOK(Me.Resources, workBook, Me.currentWorkbookManager.SheetsCount)
-            If (result.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If (result.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return result
             End If
 
             'Vérification du nom des feuilles du classeur
             result = My.Component.PreTest.IsSheetsNameOK(Me.Resources, workBook, Me.currentWorkbookManager.SheetsNames)
-            If (result.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If (result.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return result
             End If
 
             'Vérifier si la feuille est active
             result = My.Component.PreTest.IsSheetActive(Me.Resources, CType(workBook.Sheets(1), ExcelInterop.Worksheet))
-            If (result.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If (result.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return result
             End If
 
             'Vérification de l'existence des commentaires dans certaines cellules du classeur
             result = My.Component.PreTest.IsCommentOK(Me.Resources, workBook, Me.currentWorkbookManager.CommentCells)
-            If (result.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If (result.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return result
             End If
 
             'Vérifier si les cellules B5:B10 sont valides
             result = My.Component.PreTest.IsValidCell(Me.Resources, CType(workBook.Sheets(1), ExcelInterop.Worksheet), New String() {"B5:B10"})
-            If (result.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If (result.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return result
             End If
@@ -369,7 +369,7 @@ Friend Class AU4x8111
         End Try
         Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Ok")
 
-        Return New ReadyState(ReadyState.EnuReadyState.OK)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
     End Function
 
     ''' <summary>
@@ -382,11 +382,11 @@ Friend Class AU4x8111
         Try
             Dim result As ReadyState = My.Component.TestComplete.CommonTasks(Me.Resources)
 
-            If (result.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If (result.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 
-                If (result.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.ErrorMessage) Then
+                If (result.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko) Then
                     Dim result2 As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-                    If (result2.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.OK) Then
+                    If (result2.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                         Return result2
                     End If
@@ -399,7 +399,7 @@ Friend Class AU4x8111
 
             'Tester que l'environnement est en mode Edition
             result = My.Component.PreTest.IsInEditMode(Me.Resources)
-            If (result.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If (result.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return result
             End If
@@ -409,7 +409,7 @@ Friend Class AU4x8111
 
             'fermeture des autres classeurs ouverts
             result = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If (result.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If (result.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return result
             End If
@@ -420,7 +420,7 @@ Friend Class AU4x8111
 
             result = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
 
-            If (result.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If (result.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return result
             End If

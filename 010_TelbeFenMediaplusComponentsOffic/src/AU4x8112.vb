@@ -87,7 +87,7 @@ Friend Class AU4x8112
 
             ' Returning here skips SaveUserParameters, so userParameters is not captured for this
             ' run.
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.OK Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return oReadyState
             End If
@@ -253,7 +253,7 @@ Friend Class AU4x8112
             ' Each check returns at the first non-OK state, so the order decides which message the
             ' learner sees. Later checks assume that earlier ones passed.
             oReadyState = My.Component.PreTest.CommonTasks(Resources)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.OK Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return oReadyState
             End If
@@ -264,7 +264,7 @@ Friend Class AU4x8112
             '// Contrôles de l'environnement
             '//////////////////////////////////////////////////////////////////////////////////////////////
             oReadyState = My.Component.PreTest.IsInEditMode(Resources)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.OK Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return oReadyState
             End If
@@ -273,7 +273,7 @@ Friend Class AU4x8112
             '// Récupération classeur
             '//////////////////////////////////////////////////////////////////////////////////////////////
             oReadyState = My.Component.PreTest.GetWorkBook(Resources, oWorkbooks, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.OK Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return oReadyState
             End If
@@ -282,7 +282,7 @@ Friend Class AU4x8112
             '// Contrôle de visibilité d'un classeur
             '//////////////////////////////////////////////////////////////////////////////////////////////
             oReadyState = My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.OK Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return oReadyState
             End If
@@ -291,7 +291,7 @@ Friend Class AU4x8112
             '// Contrôle de l'activité d'un classeur
             '//////////////////////////////////////////////////////////////////////////////////////////////
             oReadyState = My.Component.PreTest.IsWorkBookActive(Resources, oWorkbooks)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.OK Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return oReadyState
             End If
@@ -300,7 +300,7 @@ Friend Class AU4x8112
             '// Vérification du nombre de feuilles
             '//////////////////////////////////////////////////////////////////////////////////////////////
             oReadyState = My.Component.PreTest.IsSheetNumberOK(Resources, oWorkbooks, workbookManager.SheetsCount)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.OK Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return oReadyState
             End If
@@ -309,7 +309,7 @@ Friend Class AU4x8112
             '// Vérification du nom des feuilles
             '//////////////////////////////////////////////////////////////////////////////////////////////
             oReadyState = My.Component.PreTest.IsSheetsNameOK(Resources, oWorkbooks, workbookManager.SheetsNames)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.OK Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return oReadyState
             End If
@@ -318,7 +318,7 @@ Friend Class AU4x8112
             '// Contrôle de l'activité d'une feuille dans un classeur
             '//////////////////////////////////////////////////////////////////////////////////////////////
             oReadyState = My.Component.PreTest.IsSheetActive(Resources, CType(oWorkbooks.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet))
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.OK Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return oReadyState
             End If
@@ -327,7 +327,7 @@ Friend Class AU4x8112
             '// Vérification de la présence de commentaire dans des cellules 
             '//////////////////////////////////////////////////////////////////////////////////////////////
             oReadyState = My.Component.PreTest.IsCommentOK(Resources, oWorkbooks, workbookManager.CommentCells)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.OK Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return oReadyState
             End If
@@ -336,7 +336,7 @@ Friend Class AU4x8112
             '// Cellules non vides
             '//////////////////////////////////////////////////////////////////////////////////////////////
             oReadyState = My.Component.PreTest.IsEmptyCell(Resources, CType(oWorkbooks.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet), {"B5"})
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.OK Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return oReadyState
             End If
@@ -345,7 +345,7 @@ Friend Class AU4x8112
             '// Types des cellules
             '//////////////////////////////////////////////////////////////////////////////////////////////
             oReadyState = My.Component.PreTest.TypeCellsOk(Resources, CType(oWorkbooks.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet), New String() {"B5", "D5"}, "Double")
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.OK Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return oReadyState
             End If
@@ -354,7 +354,7 @@ Friend Class AU4x8112
             '// Valeurs non nulles 
             '//////////////////////////////////////////////////////////////////////////////////////////////
             oReadyState = My.Component.PreTest.valueZeroInCells(Resources, CType(oWorkbooks.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet), {"B5"})
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.OK Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return oReadyState
             End If
@@ -363,7 +363,7 @@ Friend Class AU4x8112
             '// Cellules valides 
             '//////////////////////////////////////////////////////////////////////////////////////////////
             oReadyState = My.Component.PreTest.IsValidCell(Resources, CType(oWorkbooks.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet), {"B5", "D5"})
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.OK Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return oReadyState
             End If
@@ -408,7 +408,7 @@ Friend Class AU4x8112
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_C")
-                Return New ReadyState(ReadyState.EnuReadyState.NoReady)
+                Return New ReadyState(ReadyState.EnuReadyState.Ko)
             End If
 
             '//////////////////////////////////////////////////////////////////////////////////////////////
@@ -419,7 +419,7 @@ Friend Class AU4x8112
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_SRF")
-                Return New ReadyState(ReadyState.EnuReadyState.NoReady)
+                Return New ReadyState(ReadyState.EnuReadyState.Ko)
 
             End If
 
@@ -432,7 +432,7 @@ Friend Class AU4x8112
                 ' in E5.
                 result.Message = Resources.GetStringValue("Html_Response_B").Replace("#1", oRange.Value(Missing.Value).ToString)
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
-                Return New ReadyState(ReadyState.EnuReadyState.NoReady)
+                Return New ReadyState(ReadyState.EnuReadyState.Ko)
             End If
 
             '//////////////////////////////////////////////////////////////////////////////////////////////
@@ -442,7 +442,7 @@ Friend Class AU4x8112
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_C")
-                Return New ReadyState(ReadyState.EnuReadyState.NoReady)
+                Return New ReadyState(ReadyState.EnuReadyState.Ko)
             End If
 
             '//////////////////////////////////////////////////////////////////////////////////////////////
@@ -458,7 +458,7 @@ Friend Class AU4x8112
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_D")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_D")
-                Return New ReadyState(ReadyState.EnuReadyState.NoReady)
+                Return New ReadyState(ReadyState.EnuReadyState.Ko)
             End If
             '//////////////////////////////////////////////////////////////////////////////////////////////
             '// Contrôle du format 
@@ -467,7 +467,7 @@ Friend Class AU4x8112
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_E")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_E")
-                Return New ReadyState(ReadyState.EnuReadyState.NoReady)
+                Return New ReadyState(ReadyState.EnuReadyState.Ko)
             End If
 
             '//////////////////////////////////////////////////////////////////////////////////////////////
@@ -492,7 +492,7 @@ Friend Class AU4x8112
 
         TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
 
-        Return New ReadyState(ReadyState.EnuReadyState.OK)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As ReadyState
@@ -509,10 +509,10 @@ Friend Class AU4x8112
             ' When CommonTasks asks to exit, the files in the working and template folders are
             ' closed first. If that closing fails, its state is returned instead of the Exit
             ' state.
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.OK Then
-                If oReadyState.ReadyState = ReadyState.EnuReadyState.Exit Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                If oReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
                     Dim oReadyState1 As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If oReadyState1.ReadyState <> ReadyState.EnuReadyState.OK Then
+                    If oReadyState1.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return oReadyState1
                     End If
@@ -523,7 +523,7 @@ Friend Class AU4x8112
             ' Returning here, or at any early return below, skips RestoreUserParameters and the
             ' final close.
             oReadyState = My.Component.PreTest.IsInEditMode(Resources)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.OK Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return oReadyState
             End If
@@ -533,7 +533,7 @@ Friend Class AU4x8112
             My.Component.TestComplete.CloseWorkingFile(Resources, 1, True)
 
             oReadyState = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.OK Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return oReadyState
             End If
@@ -548,7 +548,7 @@ Friend Class AU4x8112
             '// Tentative de fermeture du fichier (Une dernière)
             '//////////////////////////////////////////////////////////////////////////////////////////////
             oReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.OK Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return oReadyState
             End If

@@ -610,13 +610,13 @@ Friend Class AU4x8113
             ' and ask the learner to act and start again.
             If Not CBool(worksheet.Range("D5").HasFormula) Or Not CBool(worksheet.Range("E5").HasFormula) Then
                 Tools.TraceHelp.FinTrace(MyBase.[GetType].ToString(), "CellSourceFormulaOK", "ShowDialogAndStartAgain")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ActivateActionAndStartAgain, messageContent)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, messageContent)
             ElseIf worksheet.Range("D5").Formula.ToString() <> "=B5-C5" Then
                 Tools.TraceHelp.FinTrace(MyBase.[GetType].ToString(), "CellSourceFormulaOK", "ShowDialogAndStartAgain")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ActivateActionAndStartAgain, messageContent)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, messageContent)
             ElseIf worksheet.Range("E5").Formula.ToString() <> "=D5/B5" Then
                 Tools.TraceHelp.FinTrace(MyBase.[GetType].ToString(), "CellSourceFormulaOK", "ShowDialogAndStartAgain")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ActivateActionAndStartAgain, messageContent)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, messageContent)
             End If
 
         Catch ex As WindowsApplicationException

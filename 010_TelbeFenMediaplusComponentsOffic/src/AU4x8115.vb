@@ -100,7 +100,7 @@ Friend Class AU4x8115
         TraceHelp.DebutTrace(Me.GetType().ToString(), "PreInit")
         Try
             Dim IsValidApplication As AssignedUnit.ReadyState = My.Component.PreInit.IsValidApplication(Resources)
-            If IsValidApplication.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If IsValidApplication.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return IsValidApplication
             End If
@@ -243,7 +243,7 @@ Friend Class AU4x8115
         Try
             'Execute les taches communes a chaque unité
             validationResult = My.Component.PreTest.CommonTasks(Resources)
-            If validationResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If validationResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return validationResult
             End If
@@ -253,49 +253,49 @@ Friend Class AU4x8115
 
             'Vérifie s'il y a un classeur en cours de modification
             validationResult = My.Component.PreTest.IsInEditMode(Resources)
-            If validationResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If validationResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return validationResult
             End If
 
             'Ouvre le fichier de travail 
             validationResult = My.Component.PreTest.GetWorkBook(Resources, currentWorkBookExcel, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If validationResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If validationResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return validationResult
             End If
 
             'Vérifie que le classeur à éditer est masqué et recupère l'objet classeur
             validationResult = My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
-            If validationResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If validationResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return validationResult
             End If
 
             'Vérifie que le classeur apparu est Activer
             validationResult = My.Component.PreTest.IsWorkBookActive(Resources, currentWorkBookExcel)
-            If validationResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If validationResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return validationResult
             End If
 
             'Vérifie le nombre de feuilles du classeur
             validationResult = My.Component.PreTest.IsSheetNumberOK(Resources, currentWorkBookExcel, workbookInfo.SheetsCount)
-            If validationResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If validationResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return validationResult
             End If
 
             'Vérifie le nom des feuilles du classeur
             validationResult = My.Component.PreTest.IsSheetsNameOK(Resources, currentWorkBookExcel, workbookInfo.SheetsNames)
-            If validationResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If validationResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return validationResult
             End If
 
             'Vérifie les commentaires du classeur
             validationResult = My.Component.PreTest.IsCommentOK(Resources, currentWorkBookExcel, workbookInfo.CommentCells)
-            If validationResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If validationResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return validationResult
             End If
@@ -336,14 +336,14 @@ Friend Class AU4x8115
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_SRF")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             ' The theme was changed, but isThemeOK rejects it: score 0 with the B message.
             If Not officeThemeHelper.isThemeOK(currentWorkbook.Theme) Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             ' Only reached when the theme was changed and accepted. Scores are only ever 0 or 100.
             result.Score = 100
@@ -362,7 +362,7 @@ Friend Class AU4x8115
             currentWorkbook = Nothing
         End Try
         TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     ''' <summary>
@@ -374,10 +374,10 @@ Friend Class AU4x8115
         TraceHelp.DebutTrace(Me.GetType().ToString(), "TestComplete")
         Try
             testCompleteValidation = My.Component.TestComplete.CommonTasks(Resources)
-            If testCompleteValidation.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
-                If testCompleteValidation.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Warning Then
+            If testCompleteValidation.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If testCompleteValidation.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim validationResult As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If validationResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                    If validationResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return validationResult
                     End If
@@ -387,7 +387,7 @@ Friend Class AU4x8115
             End If
             'Vérifie s'il y a un classeur en cours de modification
             testCompleteValidation = My.Component.PreTest.IsInEditMode(Resources)
-            If testCompleteValidation.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If testCompleteValidation.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return testCompleteValidation
             End If
@@ -396,7 +396,7 @@ Friend Class AU4x8115
 
             'ferme les autres classeurs
             testCompleteValidation = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If testCompleteValidation.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If testCompleteValidation.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return testCompleteValidation
             End If
@@ -407,7 +407,7 @@ Friend Class AU4x8115
             ' Closes every file left in the working folder and the template folder. This is the
             ' last step before MyBase.TestComplete.
             testCompleteValidation = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-            If testCompleteValidation.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If testCompleteValidation.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return testCompleteValidation
             End If

@@ -147,7 +147,7 @@ Friend Class AU4x8118
 
       Dim riFolderInfos As New FolderInfos()
       riFolderInfos.SourceFolder = Paths.SourceFilePath
-      riFolderInfos.DestinationFolder = Paths.WorkingFolderPath(Resources)
+      riFolderInfos.DestinationFolder = Paths.WorkingFolder(Resources)
       riFileInfos = New FileInfos(Resources.GetStringValue("File_SourceName_1"), _
                                   Resources.GetStringValue("File_DestinationName_1"))
       riFolderInfos.FileInfosList.Add(riFileInfos)
@@ -165,7 +165,7 @@ Friend Class AU4x8118
         My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Microsoft.Office.Interop.Excel.XlWindowState.xlMaximized
       End If
 
-      My.Component.Init.FinalTasks(Paths.WorkingFolderPath(Resources))
+      My.Component.Init.FinalTasks(Paths.WorkingFolder(Resources))
 
     Catch ex1 As WindowsApplicationException
       TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
@@ -441,8 +441,8 @@ Friend Class AU4x8118
       If Not riState.ReadyState = ReadyState.EnuReadyState.Ok Then
         ' On Continue, files in the source and template folders are still closed before the
         ' Continue state is returned. Any other non-Ok state is returned directly.
-        If riState.ReadyState = ReadyState.EnuReadyState.Continue Then
-          Dim riState3 As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.SourceFolder(Resources), Paths.TemplateFolder(Resources), Resources)
+        If riState.ReadyState = ReadyState.EnuReadyState.Ok Then
+          Dim riState3 As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
           If Not riState3.ReadyState = ReadyState.EnuReadyState.Ok Then
             TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
             Return riState3
@@ -469,7 +469,7 @@ Friend Class AU4x8118
       ' User parameters are restored only when every earlier step returned Ok. An early return
       ' leaves them unrestored.
       My.Component.TestComplete.RestoreUserParameters(userParameters)
-      riState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.SourceFolder(Resources), Paths.TemplateFolder(Resources), Resources)
+      riState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
       If Not riState.ReadyState = ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
         Return riState

@@ -70,7 +70,7 @@ Friend Class AU4x8121
             Dim r As AssignedUnit.ReadyState
             ' Obtenir l'application
             r = My.Component.PreInit.IsValidApplication(Resources)
-            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return r
             End If
@@ -80,7 +80,7 @@ Friend Class AU4x8121
             My.Component.PreInit.CommonTasks(appName, au101)
 
             r = My.Component.ApplicationManager.IsPrinterExist(Resources)
-            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return r
             End If
@@ -225,7 +225,7 @@ Friend Class AU4x8121
             readyState = My.Component.PreTest.CommonTasks(Resources)
             ' Checks run in a fixed order, and the first state that is not Ready is returned
             ' without running the rest.
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return readyState
             End If
@@ -235,13 +235,13 @@ Friend Class AU4x8121
             My.Component.ApplicationManager.Activate()
 
             readyState = My.Component.PreTest.IsInEditMode(Resources)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return readyState
             End If
 
             readyState = My.Component.ApplicationManager.IsPrinterExist(Resources)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return readyState
             End If
@@ -249,19 +249,19 @@ Friend Class AU4x8121
             ' The checks below read wb, which is Nothing before this call, so this call must
             ' stay ahead of them.
             readyState = My.Component.PreTest.GetWorkBook(Resources, wb, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return readyState
             End If
 
             readyState = My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return readyState
             End If
 
             readyState = My.Component.PreTest.IsWorkBookActive(Resources, wb)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return readyState
             End If
@@ -269,26 +269,26 @@ Friend Class AU4x8121
             ' The count and names are compared with the values recorded in InitComplete, so
             ' adding or deleting a sheet blocks grading.
             readyState = My.Component.PreTest.IsSheetNumberOK(Resources, wb, workbookManager.SheetsCount)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return readyState
             End If
 
             readyState = My.Component.PreTest.IsSheetsNameOK(Resources, wb, workbookManager.SheetsNames)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return readyState
             End If
 
             ' Sheet 1 is the sheet Test grades.
             readyState = My.Component.PreTest.IsSheetActive(Resources, CType(wb.Sheets(1), Worksheet))
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return readyState
             End If
 
             readyState = My.Component.PreTest.IsCommentOK(Resources, wb, workbookManager.CommentCells)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return readyState
             End If
@@ -324,7 +324,7 @@ Friend Class AU4x8121
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_SRF")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             ' Full marks are given only when the orientation equals xlLandscape exactly.
             result.Score = 100
@@ -343,7 +343,7 @@ Friend Class AU4x8121
         Finally
         End Try
         TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As AssignedUnit.ReadyState
@@ -352,12 +352,12 @@ Friend Class AU4x8121
         Try
             Dim r As AssignedUnit.ReadyState
             r = My.Component.TestComplete.CommonTasks(Resources)
-            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On Stopped, the files in the working and template folders are closed before
                 ' returning. If closing fails, its state is returned instead of r.
-                If r.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Stopped Then
+                If r.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim closeState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                    If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return closeState
                     End If
@@ -367,7 +367,7 @@ Friend Class AU4x8121
             End If
 
             r = My.Component.PreTest.IsInEditMode(Resources)
-            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return r
             End If
@@ -376,7 +376,7 @@ Friend Class AU4x8121
             ' steps below.
             My.Component.TestComplete.CloseWorkingFile(Resources, 1, True)
             r = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return r
             End If
@@ -387,7 +387,7 @@ Friend Class AU4x8121
             ' This final sweep runs after the settings are restored and closes anything still
             ' open in both folders.
             r = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return r
             End If

@@ -55,7 +55,7 @@ Friend Class AU4x8123
             state = My.Component.PreInit.IsValidApplication(Me.Resources)
             ' An invalid application ends PreInit here, before the common tasks run or the user
             ' settings are saved.
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.DoneWithSuccess Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return state
             End If
@@ -152,7 +152,7 @@ Friend Class AU4x8123
             ' Each check returns its non-success state unchanged, so the first failing check
             ' decides what the caller receives.
             result = My.Component.PreTest.CommonTasks(Me.Resources)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.DoneWithSuccess Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
@@ -162,13 +162,13 @@ Friend Class AU4x8123
             My.Component.ApplicationManager.Activate()
 
             result = My.Component.PreTest.IsInEditMode(Me.Resources)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.DoneWithSuccess Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
 
             result = My.Component.PreTest.IsWorkBookHide(Me.Resources, "")
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.DoneWithSuccess Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
@@ -200,21 +200,21 @@ Friend Class AU4x8123
 
                 result.Message = Resources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New ReadyState(AssignedUnit.ReadyState.EnuReadyState.DoneWithSuccess)
+                Return New ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             ElseIf My.Component.ApplicationManager.Application.ActiveWorkbook.Path <> String.Empty Then
                 result.Score = 0
 
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New ReadyState(AssignedUnit.ReadyState.EnuReadyState.DoneWithSuccess)
+                Return New ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             ElseIf isBasedOnTemplate(My.Component.ApplicationManager.Application.ActiveWorkbook) Then
                 result.Score = 0
 
                 result.Message = Resources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New ReadyState(AssignedUnit.ReadyState.EnuReadyState.DoneWithSuccess)
+                Return New ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             Else
                 result.Score = 100
@@ -234,7 +234,7 @@ Friend Class AU4x8123
 
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "Test")
-        Return New ReadyState(AssignedUnit.ReadyState.EnuReadyState.DoneWithSuccess)
+        Return New ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
     Public Overrides Function TestComplete() As AssignedUnit.ReadyState
@@ -246,13 +246,13 @@ Friend Class AU4x8123
             'Mise En Commun
 
             state = My.Component.TestComplete.CommonTasks(Me.Resources)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.DoneWithSuccess Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On a Close state, the files in both folders are closed first. If that closing
                 ' fails, its own state is returned. Otherwise the original Close state is
                 ' returned.
-                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Close Then
+                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim closeState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-                    If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.DoneWithSuccess Then
+                    If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return closeState
                     End If
@@ -264,7 +264,7 @@ Friend Class AU4x8123
             'End Mise En Commun
 
             state = My.Component.PreTest.IsInEditMode(Me.Resources)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.DoneWithSuccess Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return state
             End If
@@ -274,7 +274,7 @@ Friend Class AU4x8123
             Call My.Component.TestComplete.CloseNewFiles()
 
             state = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.DoneWithSuccess Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return state
             End If
@@ -284,7 +284,7 @@ Friend Class AU4x8123
             Call My.Component.TestComplete.RestoreUserParameters(Me.userParameters)
 
             state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.DoneWithSuccess Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return state
             End If

@@ -136,7 +136,7 @@ Friend Class AU4x8201
             Dim oRs As ReadyState
             oRs = My.Component.PreInit.IsValidApplication(MyBase.Resources)
 
-            If oRs.ReadyState <> enuReadyState.Ready Then
+            If oRs.ReadyState <> enuReadyState.Ok Then
                 TraceHelp.FinTrace(MyBase.GetType().ToString, "PreInit")
                 Return oRs
             End If
@@ -379,7 +379,7 @@ Friend Class AU4x8201
         Try
             'Verifie les applications en cours
             oRs = My.Component.PreTest.CommonTasks(MyBase.Resources)
-            If oRs.ReadyState <> enuReadyState.Ready Then
+            If oRs.ReadyState <> enuReadyState.Ok Then
                 TraceHelp.FinTrace(MyBase.GetType().ToString, "PreTest")
                 Return oRs
             End If
@@ -389,47 +389,47 @@ Friend Class AU4x8201
 
             'Verifie si le document est en mode edition
             oRs = My.Component.PreTest.IsInEditMode(MyBase.Resources)
-            If oRs.ReadyState <> enuReadyState.Ready Then
+            If oRs.ReadyState <> enuReadyState.Ok Then
                 TraceHelp.FinTrace(MyBase.GetType().ToString, "PreTest")
                 Return oRs
             End If
 
             'Renvoi le wokrbook
             oRs = My.Component.PreTest.GetWorkBook(MyBase.Resources, oWkb, Paths.WorkingFile(MyBase.Resources, MyBase.Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If oRs.ReadyState <> enuReadyState.Ready Then
+            If oRs.ReadyState <> enuReadyState.Ok Then
                 TraceHelp.FinTrace(MyBase.GetType().ToString, "PreTest")
                 Return oRs
             End If
 
             'on verifie que le document existe bel et bien
             oRs = My.Component.PreTest.IsWorkBookHide(MyBase.Resources, MyBase.Resources.GetStringValue("File_DestinationName_1"))
-            If oRs.ReadyState <> enuReadyState.Ready Then
+            If oRs.ReadyState <> enuReadyState.Ok Then
                 TraceHelp.FinTrace(MyBase.GetType().ToString, "PreTest")
                 Return oRs
             End If
             'verifie si c'est le bon fichier question
             oRs = My.Component.PreTest.IsWorkBookActive(MyBase.Resources, oWkb)
-            If oRs.ReadyState <> enuReadyState.Ready Then
+            If oRs.ReadyState <> enuReadyState.Ok Then
                 TraceHelp.FinTrace(MyBase.GetType().ToString, "PreTest")
                 Return oRs
             End If
 
             'verifie si le nombre de feuille est celui attendu
             oRs = My.Component.PreTest.IsSheetNumberOK(MyBase.Resources, oWkb, workbookManager.SheetsCount)
-            If oRs.ReadyState <> enuReadyState.Ready Then
+            If oRs.ReadyState <> enuReadyState.Ok Then
                 TraceHelp.FinTrace(MyBase.GetType().ToString, "PreTest")
                 Return oRs
             End If
             'verifie si le nom des feuilles a change
             oRs = My.Component.PreTest.IsSheetsNameOK(MyBase.Resources, oWkb, workbookManager.SheetsNames)
-            If oRs.ReadyState <> enuReadyState.Ready Then
+            If oRs.ReadyState <> enuReadyState.Ok Then
                 TraceHelp.FinTrace(MyBase.GetType().ToString, "PreTest")
                 Return oRs
             End If
 
             'vérifie si la feuille de calcul est la bonne
             oRs = My.Component.PreTest.IsSheetActive(MyBase.Resources, oWkb.Sheets(1))
-            If oRs.ReadyState <> enuReadyState.Ready Then
+            If oRs.ReadyState <> enuReadyState.Ok Then
                 TraceHelp.FinTrace(MyBase.GetType().ToString, "PreTest")
                 Return oRs
             End If
@@ -438,14 +438,14 @@ Friend Class AU4x8201
             oRs = My.Component.PreTest.IsValidCell(MyBase.Resources, oWkb.Sheets(1), New String() {"G6", "G9", "H12"})
             ' These are the same cells Test compares. Keep this list in step with
             ' CellsReferenceText.
-            If oRs.ReadyState <> enuReadyState.Ready Then
+            If oRs.ReadyState <> enuReadyState.Ok Then
                 TraceHelp.FinTrace(MyBase.GetType().ToString, "PreTest")
                 Return oRs
             End If
 
             'Verification des commentaires saisie par la proc et du CommentCell
             oRs = My.Component.PreTest.IsCommentOK(MyBase.Resources, oWkb, workbookManager.CommentCells)
-            If oRs.ReadyState <> enuReadyState.Ready Then
+            If oRs.ReadyState <> enuReadyState.Ok Then
                 TraceHelp.FinTrace(MyBase.GetType().ToString, "PreTest")
                 Return oRs
             End If
@@ -505,7 +505,7 @@ Friend Class AU4x8201
                     ' read.
                     TraceHelp.FinTrace(MyBase.GetType().ToString, "Test", "Html_Response_SRF")
 
-                    Return New AssignedUnit.ReadyState(enuReadyState.Ready)
+                    Return New AssignedUnit.ReadyState(enuReadyState.Ok)
                 End If
                 iNumberCorrection += 1
             Next
@@ -536,7 +536,7 @@ Friend Class AU4x8201
         End Try
 
         TraceHelp.FinTrace(MyBase.GetType().ToString, "Test")
-        Return New AssignedUnit.ReadyState(enuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(enuReadyState.Ok)
     End Function
 
     ''' <summary>
@@ -554,12 +554,12 @@ Friend Class AU4x8201
 
             Dim oRs As ReadyState
             oRs = My.Component.TestComplete.CommonTasks(MyBase.Resources)
-            If oRs.ReadyState <> enuReadyState.Ready Then
+            If oRs.ReadyState <> enuReadyState.Ok Then
                 Dim oRs2 As ReadyState
-                If oRs.ReadyState = enuReadyState.NotReady Then
+                If oRs.ReadyState = enuReadyState.Ko Then
                     'Ferme tous les fichiers ouvert dans les dossier jalralor du user
                     oRs2 = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(MyBase.Resources), Paths.TemplateFolder(MyBase.Resources), MyBase.Resources)
-                    If oRs2.ReadyState <> enuReadyState.Ready Then
+                    If oRs2.ReadyState <> enuReadyState.Ok Then
                         TraceHelp.FinTrace(MyBase.GetType().ToString, "TestComplete")
                         Return oRs2
                     End If
@@ -582,7 +582,7 @@ Friend Class AU4x8201
 
             'Verifie si le document est en mode edition
             oRs = My.Component.PreTest.IsInEditMode(MyBase.Resources)
-            If oRs.ReadyState <> enuReadyState.Ready Then
+            If oRs.ReadyState <> enuReadyState.Ok Then
                 TraceHelp.FinTrace(MyBase.GetType().ToString, "TestComplete")
                 Return oRs
             End If
@@ -592,7 +592,7 @@ Friend Class AU4x8201
 
             'Ferme les fichiers qui ont pu etre ouvert à la place des autres
             oRs = My.Component.TestComplete.CloseOtherFiles(MyBase.Resources)
-            If oRs.ReadyState <> enuReadyState.Ready Then
+            If oRs.ReadyState <> enuReadyState.Ok Then
                 TraceHelp.FinTrace(MyBase.GetType().ToString, "TestComplete")
                 Return oRs
             End If
@@ -605,7 +605,7 @@ Friend Class AU4x8201
             oRs = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(MyBase.Resources), Paths.TemplateFolder(MyBase.Resources), MyBase.Resources)
             ' The dictionary file is deleted only after all files in the folders are closed,
             ' and the registry entries are rewritten last.
-            If oRs.ReadyState <> enuReadyState.Ready Then
+            If oRs.ReadyState <> enuReadyState.Ok Then
                 TraceHelp.FinTrace(MyBase.GetType().ToString, "TestComplete")
                 Return oRs
             End If

@@ -76,7 +76,7 @@ Friend Class AU4x8202
         Try
             ' Contrôles Jalralor
             Dim iniInit As ReadyState = My.Component.PreInit.IsValidApplication(Resources)
-            If iniInit.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If iniInit.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Trace de Fin
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
 
@@ -292,7 +292,7 @@ Friend Class AU4x8202
         Try
             ' Contrôles Jalralor
             state = My.Component.PreTest.CommonTasks(Resources)
-            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Trace de Fin
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return state
@@ -303,7 +303,7 @@ Friend Class AU4x8202
 
             ' Contrôle : vérifie que l'utilisateur n'est pas en mode cellule (modification)
             state = My.Component.PreTest.IsInEditMode(Resources)
-            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Trace de Fin
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return state
@@ -314,7 +314,7 @@ Friend Class AU4x8202
             ' The checks below work on the workbook handled by GetWorkBook, so this call must
             ' stay ahead of them. The first check that is not Ready ends PreTest with its own
             ' state.
-            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Trace de Fin
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return state
@@ -322,7 +322,7 @@ Friend Class AU4x8202
 
             ' Vérifie si une instance du fichier de travail est déjà ouverte
             state = My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
-            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Trace de Fin
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return state
@@ -330,7 +330,7 @@ Friend Class AU4x8202
 
             ' Contrôle : vérifie si un document est actif
             state = My.Component.PreTest.IsWorkBookActive(Resources, oBook)
-            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Trace de Fin
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return state
@@ -340,7 +340,7 @@ Friend Class AU4x8202
             '>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>
             ' Test récupération nombre de feuille
             state = My.Component.PreTest.IsSheetNumberOK(Resources, oBook, workbookManager.SheetsCount)
-            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Trace de Fin
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return state
@@ -348,7 +348,7 @@ Friend Class AU4x8202
 
             ' Test récupération des sheetsnames:
             state = My.Component.PreTest.IsSheetsNameOK(Resources, oBook, workbookManager.SheetsNames)
-            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Trace de Fin
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return state
@@ -358,7 +358,7 @@ Friend Class AU4x8202
             ' Test récupération d'une feuille
 
             state = My.Component.PreTest.IsSheetActive(Resources, CType(oBook.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet))
-            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Trace de Fin
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return state
@@ -366,7 +366,7 @@ Friend Class AU4x8202
 
 
             state = My.Component.PreTest.IsCommentOK(Resources, oBook, workbookManager.CommentCells)
-            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return state
             End If
@@ -519,7 +519,7 @@ Friend Class AU4x8202
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_SRF")
                 ' A wrong answer is a result, not a failure: the phase still returns Ready,
                 ' with score 0 and the Html_Response_SRF message.
-                Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Scoring is all or nothing: 100 when every check passed, otherwise 0.
@@ -545,7 +545,7 @@ Friend Class AU4x8202
 
         ' Trace de Fin
         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
-        Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
 
@@ -566,13 +566,13 @@ Friend Class AU4x8202
             ' When CommonTasks reports the Nothing state, the working folders are cleaned
             ' before returning. If that cleanup fails, its state is returned instead. Any
             ' other state that is not Ready returns without cleanup.
-            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' 0 = not used (Message show Activex), otherwise FATAL ERROR
-                If state.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.[Nothing] Then
+                If state.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim cleanupState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
 
-                    If cleanupState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                    If cleanupState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         ' Trace de Fin
                         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return cleanupState
@@ -588,7 +588,7 @@ Friend Class AU4x8202
             state = My.Component.PreTest.IsInEditMode(Resources)
             ' Returning here leaves the working file open and the learner's settings
             ' unrestored, because closing and restoring come after this check.
-            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Trace de Fin
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return state
@@ -600,7 +600,7 @@ Friend Class AU4x8202
             ' Ferme tous les classeurs, sauf le fichier de travail
             state = My.Component.TestComplete.CloseOtherFiles(Resources)
             ' An early return here skips RestoreUserParameters and the folder cleanup below.
-            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Trace de Fin
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return state
@@ -611,7 +611,7 @@ Friend Class AU4x8202
 
             ' Efface tous les fichiers et dossiers de travail
             state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Trace de Fin
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return state

@@ -120,7 +120,7 @@ Friend Class AU4x8203
             folderInfo.SourceFolder = Paths.SourceFilePath
             ' The same working folder is passed to FinalTasks here and to
             ' CloseAllFilesInJalralorFolders in TestComplete, so these must stay one path.
-            folderInfo.DestinationFolder = Paths.WorkingFilePath(Me.Resources)
+            folderInfo.DestinationFolder = Paths.WorkingFolder(Me.Resources)
 
             ' File_DestinationName_1 is read again to open the copy, in GetWorkBook and in
             ' IsWorkBookHide. All of these must name the same file, or PreTest will not find
@@ -142,7 +142,7 @@ Friend Class AU4x8203
                 My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Microsoft.Office.Interop.Excel.XlWindowState.xlMaximized
             End If
 
-            My.Component.Init.FinalTasks(Paths.WorkingFilePath(Me.Resources))
+            My.Component.Init.FinalTasks(Paths.WorkingFolder(Me.Resources))
 
         Catch ex As WindowsApplicationException
             'Fin de trace
@@ -415,8 +415,8 @@ Friend Class AU4x8203
             ' itself is returned unless that cleanup fails, in which case the cleanup state is
             ' returned instead. Any other state other than Ok returns without cleanup.
             If uiReturnCode.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                If uiReturnCode.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Warning Then
-                    Dim closeReturnCode As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFilePath(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+                If uiReturnCode.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                    Dim closeReturnCode As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If closeReturnCode.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         'Fin de trace
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
@@ -454,7 +454,7 @@ Friend Class AU4x8203
             My.Component.TestComplete.RestoreUserParameters(Me.userParameters)
 
             'Ferme tous les fichiers des dossiers de travail
-            uiReturnCode = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFilePath(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+            uiReturnCode = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
             If uiReturnCode.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Fin de trace
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -69,21 +69,21 @@ Friend Class AU4x8204
         Try
             Dim oReadyState As AssignedUnit.ReadyState
             ' Is the MediaPlus Application ?
-            oReadyState = My.PreInit.IsValidApplication(Me.Resources)
+            oReadyState = My.Component.PreInit.IsValidApplication(Me.Resources)
             If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return oReadyState
             End If
 
             Dim sProcessName As String = Me.Resources.ApplicationProcessName
-            Dim AU101 As My.PreInit.AU101 = Nothing
+            Dim AU101 As My.Component.PreInit.AU101 = Nothing
 
             ' Call Commontasks
-            My.PreInit.CommonTasks(sProcessName, AU101)
+            My.Component.PreInit.CommonTasks(sProcessName, AU101)
 
             ' Saved before the exercise changes anything; TestComplete restores them from this
             ' field.
-            userParameters = My.PreInit.SaveUserParameters()
+            userParameters = My.Component.PreInit.SaveUserParameters()
 
         Catch myEx As Common.Exceptions.WindowsApplicationException
             ' Trace Error
@@ -129,17 +129,17 @@ Friend Class AU4x8204
             Client.Plugin.Base.Component.FileSystem.FileCopy(FoldersInfo)
 
             Dim xlBook As Interop.Excel.Workbook
-            xlBook = My.ApplicationManager.Application.Workbooks.Open(Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")))
+            xlBook = My.Component.ApplicationManager.Application.Workbooks.Open(Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")))
 
             xlBook.Activate()
             If Not xlBook Is Nothing Then
                 ' Runs only when a workbook was returned; the working window is maximized for the
                 ' learner.
-                My.ApplicationManager.Application.ActiveWindow.WindowState = Interop.Excel.XlWindowState.xlMaximized
+                My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Interop.Excel.XlWindowState.xlMaximized
             End If
 
             ' Call Final Init tasks
-            My.Init.FinalTasks(Me.Paths.WorkingFolder(Me.Resources))
+            My.Component.Init.FinalTasks(Me.Paths.WorkingFolder(Me.Resources))
 
         Catch myEx As Common.Exceptions.WindowsApplicationException
             ' Trace Error
@@ -172,7 +172,7 @@ Friend Class AU4x8204
         ' Trace Info 
         TraceHelp.DebutTrace(Me.GetType().ToString(), "InitComplete")
         Try
-            wkBook = My.ApplicationManager.Application.ActiveWorkbook
+            wkBook = My.Component.ApplicationManager.Application.ActiveWorkbook
 
             ' Each pair is a 1-based sheet index and a cell address. Sheet 1 gets ten notes, and
             ' sheets 2 to 4 get one each on D11. Addresses read back by PreTest and Test must stay
@@ -192,7 +192,7 @@ Friend Class AU4x8204
                 .Add(New KeyValuePair(Of Integer, String)(3, "D11"))
                 .Add(New KeyValuePair(Of Integer, String)(4, "D11"))
             End With
-            My.InitComplete.CreateComment(Resources, wkBook, workbookManager.CommentCells)
+            My.Component.InitComplete.CreateComment(Resources, wkBook, workbookManager.CommentCells)
 
             ' Sheet 1 is listed last, and PreTest later requires sheet 1 to be the active sheet.
             With workbookManager.ActiveCells
@@ -201,7 +201,7 @@ Friend Class AU4x8204
                 .Add(New KeyValuePair(Of Integer, String)(2, "A1"))
                 .Add(New KeyValuePair(Of Integer, String)(1, "A1"))
             End With
-            My.InitComplete.ActiveCell(Resources, wkBook, workbookManager.ActiveCells)
+            My.Component.InitComplete.ActiveCell(Resources, wkBook, workbookManager.ActiveCells)
 
             ' Captured here, at the end of initialization, so PreTest compares against the
             ' workbook as it was handed out.
@@ -211,12 +211,12 @@ Friend Class AU4x8204
             Next
 
 
-            oRange = CType(My.ApplicationManager.Application.ActiveWorkbook.Sheets(1), Interop.Excel.Worksheet).Range("A5:E5")
+            oRange = CType(My.Component.ApplicationManager.Application.ActiveWorkbook.Sheets(1), Interop.Excel.Worksheet).Range("A5:E5")
             ' Visible is False, so the name is created hidden. CheckRangeName looks it up by this
             ' exact text, and the range must be A5:E5 of sheet 1.
-            My.ApplicationManager.Application.ActiveWorkbook.Names.Add("JALRALOR", oRange, False)
+            My.Component.ApplicationManager.Application.ActiveWorkbook.Names.Add("JALRALOR", oRange, False)
             ' Saving writes the notes and the hidden name into the working file on disk.
-            My.ApplicationManager.Application.ActiveWorkbook.Save()
+            My.Component.ApplicationManager.Application.ActiveWorkbook.Save()
 
         Catch myEx As Common.Exceptions.WindowsApplicationException
             ' Trace Error
@@ -264,7 +264,7 @@ Friend Class AU4x8204
         Try
 
             ' Call common tasks
-            oReadyState = My.PreTest.CommonTasks(Resources)
+            oReadyState = My.Component.PreTest.CommonTasks(Resources)
             If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Trace Error
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
@@ -272,10 +272,10 @@ Friend Class AU4x8204
             End If
 
             ' initialize the application
-            My.ApplicationManager.Activate()
+            My.Component.ApplicationManager.Activate()
 
             ' Checks that the Editing mode is activated 
-            oReadyState = My.PreTest.IsInEditMode(Resources)
+            oReadyState = My.Component.PreTest.IsInEditMode(Resources)
             If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Trace Error
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
@@ -284,7 +284,7 @@ Friend Class AU4x8204
 
 
             ' Check if the template have been open
-            oReadyState = My.PreTest.GetWorkBook(Resources, wkBook, Me.Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Me.Paths())
+            oReadyState = My.Component.PreTest.GetWorkBook(Resources, wkBook, Me.Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Me.Paths())
             If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Trace Error
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
@@ -292,14 +292,14 @@ Friend Class AU4x8204
             End If
 
             ' Checks that the file is still hidden and suppress the read only attributes
-            oReadyState = My.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
+            oReadyState = My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
             If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Trace Error
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return oReadyState
             End If
 
-            oReadyState = My.PreTest.IsWorkBookActive(Resources, wkBook)
+            oReadyState = My.Component.PreTest.IsWorkBookActive(Resources, wkBook)
             If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Trace Error
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
@@ -307,14 +307,14 @@ Friend Class AU4x8204
             End If
 
             ' Compared with the count and names captured in InitComplete.
-            oReadyState = My.PreTest.IsSheetNumberOK(Resources, wkBook, workbookManager.SheetsCount)
+            oReadyState = My.Component.PreTest.IsSheetNumberOK(Resources, wkBook, workbookManager.SheetsCount)
             If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Trace Error
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return oReadyState
             End If
 
-            oReadyState = My.PreTest.IsSheetsNameOK(Resources, wkBook, workbookManager.SheetsNames)
+            oReadyState = My.Component.PreTest.IsSheetsNameOK(Resources, wkBook, workbookManager.SheetsNames)
             If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Trace Error
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
@@ -322,7 +322,7 @@ Friend Class AU4x8204
             End If
 
             ' Checks that the first sheet is active
-            oReadyState = My.PreTest.IsSheetActive(Me.Resources, CType(wkBook.Sheets(1), Interop.Excel.Worksheet))
+            oReadyState = My.Component.PreTest.IsSheetActive(Me.Resources, CType(wkBook.Sheets(1), Interop.Excel.Worksheet))
             If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Trace Error
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
@@ -330,15 +330,15 @@ Friend Class AU4x8204
             End If
 
             ' Check the differents comments
-            oReadyState = My.PreTest.IsCommentOK(Resources, wkBook, 1, "E13")
-            oReadyState1 = My.PreTest.IsCommentOK(Resources, wkBook, 1, "L11")
-            oReadyState2 = My.PreTest.IsCommentOK(Resources, wkBook, 1, "F5")
+            oReadyState = My.Component.PreTest.IsCommentOK(Resources, wkBook, 1, "E13")
+            oReadyState1 = My.Component.PreTest.IsCommentOK(Resources, wkBook, 1, "L11")
+            oReadyState2 = My.Component.PreTest.IsCommentOK(Resources, wkBook, 1, "F5")
 
-            oReadyState3 = My.PreTest.IsCommentOK(Resources, wkBook, 1, "Z45")
-            oReadyState4 = My.PreTest.IsCommentOK(Resources, wkBook, 1, "A45")
-            oReadyState5 = My.PreTest.IsCommentOK(Resources, wkBook, 1, "B45")
-            oReadyState6 = My.PreTest.IsCommentOK(Resources, wkBook, 1, "C45")
-            oReadyState7 = My.PreTest.IsCommentOK(Resources, wkBook, 1, "D45")
+            oReadyState3 = My.Component.PreTest.IsCommentOK(Resources, wkBook, 1, "Z45")
+            oReadyState4 = My.Component.PreTest.IsCommentOK(Resources, wkBook, 1, "A45")
+            oReadyState5 = My.Component.PreTest.IsCommentOK(Resources, wkBook, 1, "B45")
+            oReadyState6 = My.Component.PreTest.IsCommentOK(Resources, wkBook, 1, "C45")
+            oReadyState7 = My.Component.PreTest.IsCommentOK(Resources, wkBook, 1, "D45")
 
 
             ' Because the conditions are joined with And, the warning appears only when all eight
@@ -361,26 +361,26 @@ Friend Class AU4x8204
                 ' Trace Error
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest", "General_Message_D")
 
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.NotOk, myMessageBox)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ko, myMessageBox)
             End If
 
             ' Unlike on sheet 1, each of sheets 2 to 4 must keep its own D11 note. Any one that
             ' fails stops the pre-test.
-            oReadyState = My.PreTest.IsCommentOK(Resources, wkBook, 2, "D11")
+            oReadyState = My.Component.PreTest.IsCommentOK(Resources, wkBook, 2, "D11")
             If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Trace Error
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return oReadyState
             End If
 
-            oReadyState = My.PreTest.IsCommentOK(Resources, wkBook, 3, "D11")
+            oReadyState = My.Component.PreTest.IsCommentOK(Resources, wkBook, 3, "D11")
             If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Trace Error
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return oReadyState
             End If
 
-            oReadyState = My.PreTest.IsCommentOK(Resources, wkBook, 4, "D11")
+            oReadyState = My.Component.PreTest.IsCommentOK(Resources, wkBook, 4, "D11")
             If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Trace Error
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
@@ -419,7 +419,7 @@ Friend Class AU4x8204
         Dim rg As Interop.Excel.Range = Nothing
 
         result = New Client.Plugin.Interfaces.AssignedUnit.Result
-        wkBook = My.ApplicationManager.Application.ActiveWorkbook
+        wkBook = My.Component.ApplicationManager.Application.ActiveWorkbook
 
         ' Trace Info 
         TraceHelp.DebutTrace(Me.GetType().ToString(), "Test")
@@ -431,7 +431,7 @@ Friend Class AU4x8204
         Try
             ' Always grades sheet 1 of the active workbook. PreTest runs IsWorkBookActive and
             ' IsSheetActive against this workbook and sheet beforehand.
-            sheet = CType(My.ApplicationManager.Application.ActiveWorkbook.Sheets(1), Interop.Excel.Worksheet)
+            sheet = CType(My.Component.ApplicationManager.Application.ActiveWorkbook.Sheets(1), Interop.Excel.Worksheet)
 
             ' Every note still in place means the learner deleted nothing.
             If NoDeletedCells(sheet) = True Then
@@ -540,11 +540,11 @@ Friend Class AU4x8204
         Try
 
             ' Call common tasks
-            Dim oReadyState As AssignedUnit.ReadyState = My.TestComplete.CommonTasks(Resources)
+            Dim oReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Resources)
             If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Close ALL the files in the \JALRALOR\ folders
-                If oReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.NotNow Then
-                    Dim readyState As AssignedUnit.ReadyState = My.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
+                If oReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                    Dim readyState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
                     If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         ' Trace Error
                         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
@@ -557,7 +557,7 @@ Friend Class AU4x8204
             End If
 
             ' Checks that the Editing mode is activated 
-            oReadyState = My.PreTest.IsInEditMode(Resources)
+            oReadyState = My.Component.PreTest.IsInEditMode(Resources)
             If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Trace Error
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
@@ -565,10 +565,10 @@ Friend Class AU4x8204
             End If
 
             'close the working file
-            My.TestComplete.CloseWorkingFile(Resources, 1, True)
+            My.Component.TestComplete.CloseWorkingFile(Resources, 1, True)
 
             ' close the other working file
-            oReadyState = My.TestComplete.CloseOtherFiles(Resources)
+            oReadyState = My.Component.TestComplete.CloseOtherFiles(Resources)
             If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Trace Error
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
@@ -576,10 +576,10 @@ Friend Class AU4x8204
             End If
 
             'Put back the UserParameters
-            My.TestComplete.RestoreUserParameters(userParameters)
+            My.Component.TestComplete.RestoreUserParameters(userParameters)
 
             ' Close ALL the files in the \JALRALOR\ folders
-            oReadyState = My.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
+            oReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
             If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Trace Error
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
@@ -778,7 +778,7 @@ Friend Class AU4x8204
                         ' GetRefError returns for the thread's language. The name created over
                         ' A5:E5 in InitComplete therefore passes only once its reference shows
                         ' that text.
-                        If name.RefersTo.ToString.Contains(Tools.ResourceManager.GetRefError(My.ApplicationManager.GetThreadLanguage)) Then
+                        If name.RefersTo.ToString.Contains(Tools.ResourceManager.GetRefError(My.Component.ApplicationManager.GetThreadLanguage)) Then
                             ' Trace Info 
                             TraceHelp.FinTrace(Me.GetType().ToString(), "CheckRangeName", "True")
                             Return True

@@ -83,7 +83,7 @@ Friend Class AU4x8205
             oReadyState = My.Component.PreInit.IsValidApplication(Resources)
             ' A non-OK state from the application check is returned as is, and the base
             ' PreInit is not called.
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.rsOK Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return oReadyState
             End If
@@ -246,7 +246,7 @@ Friend Class AU4x8205
             ' The checks run in this order and the first non-OK state is returned unchanged.
             ' The base PreTest runs only when every check passes.
             oReadyState = My.Component.PreTest.CommonTasks(Resources)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.rsOK Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oReadyState
             End If
@@ -254,45 +254,45 @@ Friend Class AU4x8205
             My.Component.ApplicationManager.Activate()
 
             oReadyState = My.Component.PreTest.IsInEditMode(Resources)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.rsOK Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oReadyState
             End If
 
             oReadyState = My.Component.PreTest.GetWorkBook(Resources, oWorkbook, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
 
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.rsOK Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oReadyState
             End If
 
             oReadyState = My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.rsOK Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oReadyState
             End If
 
             oReadyState = My.Component.PreTest.IsWorkBookActive(Resources, oWorkbook)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.rsOK Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oReadyState
             End If
 
             oReadyState = My.Component.PreTest.IsSheetNumberOK(Resources, oWorkbook, oWorkbookManager.SheetsCount)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.rsOK Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oReadyState
             End If
 
             oReadyState = My.Component.PreTest.IsSheetsNameOK(Resources, oWorkbook, oWorkbookManager.SheetsNames)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.rsOK Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oReadyState
             End If
 
             ' Sheet 1 must be the active sheet when grading starts.
             oReadyState = My.Component.PreTest.IsSheetActive(Resources, CType(oWorkbook.Sheets(1), Worksheet))
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.rsOK Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oReadyState
             End If
@@ -300,31 +300,31 @@ Friend Class AU4x8205
             ' The comments created during setup must survive the learner's edits, on sheet 1
             ' and on the other sheets.
             oReadyState = My.Component.PreTest.IsCommentOK(Resources, oWorkbook, 1, "E12")
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.rsOK Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oReadyState
             End If
 
             oReadyState = My.Component.PreTest.IsCommentOK(Resources, oWorkbook, 1, "L11")
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.rsOK Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oReadyState
             End If
 
             oReadyState = My.Component.PreTest.IsCommentOK(Resources, oWorkbook, 2, "D11")
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.rsOK Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oReadyState
             End If
 
             oReadyState = My.Component.PreTest.IsCommentOK(Resources, oWorkbook, 3, "D11")
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.rsOK Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oReadyState
             End If
 
             oReadyState = My.Component.PreTest.IsCommentOK(Resources, oWorkbook, 4, "D11")
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.rsOK Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oReadyState
             End If
@@ -373,7 +373,7 @@ Friend Class AU4x8205
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New ReadyState(ReadyState.EnuReadyState.rsOK)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             'Verify B1 & C1 cell format
@@ -381,7 +381,7 @@ Friend Class AU4x8205
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New ReadyState(ReadyState.EnuReadyState.rsOK)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             'H1 cell
@@ -394,7 +394,7 @@ Friend Class AU4x8205
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New ReadyState(ReadyState.EnuReadyState.rsOK)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             'Verify format H1 cell
@@ -402,7 +402,7 @@ Friend Class AU4x8205
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New ReadyState(ReadyState.EnuReadyState.rsOK)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             'Verify A50, Z1 comment
@@ -415,7 +415,7 @@ Friend Class AU4x8205
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New ReadyState(ReadyState.EnuReadyState.rsOK)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             'Verify C1 & A2 value
@@ -423,7 +423,7 @@ Friend Class AU4x8205
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New ReadyState(ReadyState.EnuReadyState.rsOK)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' Only reached when every check above has passed.
@@ -451,7 +451,7 @@ Friend Class AU4x8205
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New ReadyState(ReadyState.EnuReadyState.rsOK)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As ReadyState
@@ -460,13 +460,13 @@ Friend Class AU4x8205
         TraceHelp.DebutTrace(Me.GetType.ToString, "TestComplete")
         Try
             oReadyState = My.Component.TestComplete.CommonTasks(Resources)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.rsOK Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' On a recoverable failure, the files in the working and template folders are
                 ' closed before returning. If that close fails, its state is returned instead
                 ' of the original one.
-                If oReadyState.ReadyState = ReadyState.EnuReadyState.rsEchecRecuperable Then
+                If oReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
                     Dim oCloseReadyState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If oCloseReadyState.ReadyState <> ReadyState.EnuReadyState.rsOK Then
+                    If oCloseReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return oCloseReadyState
                     End If
@@ -476,7 +476,7 @@ Friend Class AU4x8205
             End If
 
             oReadyState = My.Component.PreTest.IsInEditMode(Resources)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.rsOK Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return oReadyState
             End If
@@ -485,7 +485,7 @@ Friend Class AU4x8205
             ' have closed successfully.
             My.Component.TestComplete.CloseWorkingFile(Resources, 1, True)
             oReadyState = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.rsOK Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return oReadyState
             End If
@@ -494,7 +494,7 @@ Friend Class AU4x8205
             My.Component.TestComplete.RestoreUserParameters(oUserParameters)
 
             oReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.rsOK Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return oReadyState
             End If

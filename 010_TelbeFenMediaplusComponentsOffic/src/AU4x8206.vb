@@ -64,7 +64,7 @@ Friend Class AU4x8206
             Dim State As AssignedUnit.ReadyState
             State = My.Component.PreInit.IsValidApplication(Me.Resources)
             ' An early return here skips the common tasks and the saving of user parameters.
-            If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.isReady Then
+            If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return State
             End If
@@ -119,13 +119,13 @@ Friend Class AU4x8206
 
             ' Ouverture du workbook
             ' ----------------------------------------------------------------
-            Dim wb As Excel.Workbook
+            Dim wb As Microsoft.Office.Interop.Excel.Workbook
             wb = My.Component.ApplicationManager.Application.Workbooks.Open _
                 (Filename:=Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")))
             wb.Activate()
 
             If Not wb Is Nothing Then
-                My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Excel.XlWindowState.xlMaximized
+                My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Microsoft.Office.Interop.Excel.XlWindowState.xlMaximized
             End If
 
             '-------------------------------------------------------------------------------
@@ -154,9 +154,9 @@ Friend Class AU4x8206
 
 #Region " InitComplete "
     Public Overrides Function InitComplete() As AssignedUnit.ReadyState
-        Dim ws As Excel.Worksheet = Nothing
-        Dim beNaiRange As Excel.Range = Nothing
-        Dim wb As Excel.Workbook = Nothing
+        Dim ws As Microsoft.Office.Interop.Excel.Worksheet = Nothing
+        Dim beNaiRange As Microsoft.Office.Interop.Excel.Range = Nothing
+        Dim wb As Microsoft.Office.Interop.Excel.Workbook = Nothing
 
         Tools.TraceHelp.DebutTrace(Me.GetType.ToString, "InitComplete")
         Try
@@ -186,7 +186,7 @@ Friend Class AU4x8206
             My.Component.InitComplete.ActiveCell(Me.Resources, wb, workbookManager.ActiveCells)
 
             ' Nom de plage
-            ws = CType(My.Component.ApplicationManager.Application.ActiveWorkbook.Sheets(1), Excel.Worksheet)
+            ws = CType(My.Component.ApplicationManager.Application.ActiveWorkbook.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet)
             beNaiRange = ws.Range("G9:G10")
             ' The third argument hides the name from the learner. The text "JALRALOR" must
             ' match the literal searched for in checkRangeName.
@@ -206,7 +206,7 @@ Friend Class AU4x8206
             workbookManager.SheetsCount = wb.Sheets.Count
             ' Interop collections are 1-based, so the loop runs from 1 to Count inclusive.
             For I As Integer = 1 To wb.Sheets.Count
-                workbookManager.SheetsNames.Add(CType(wb.Sheets(I), Excel.Worksheet).Name)
+                workbookManager.SheetsNames.Add(CType(wb.Sheets(I), Microsoft.Office.Interop.Excel.Worksheet).Name)
             Next
 
             ' Sauvegarde du classeur avec les modifs
@@ -239,13 +239,13 @@ Friend Class AU4x8206
 #Region " Pre Test "
     Public Overrides Function PreTest() As AssignedUnit.ReadyState
         Dim State As AssignedUnit.ReadyState
-        Dim wb As Excel.Workbook = Nothing
+        Dim wb As Microsoft.Office.Interop.Excel.Workbook = Nothing
         Tools.TraceHelp.DebutTrace(Me.GetType.ToString, "PreTest")
         Try
 
             '----------------------------------- Traitements génériques -----------------------------------
             State = My.Component.PreTest.CommonTasks(Me.Resources)
-            If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.isReady Then
+            If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return State
             End If
@@ -255,7 +255,7 @@ Friend Class AU4x8206
 
             '--------------------------- Ajouter ici les traitements du Pre Test ----------------------------
             State = My.Component.PreTest.IsInEditMode(Resources)
-            If State.ReadyState <> ReadyState.EnuReadyState.isReady Then
+            If State.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return State
             End If
@@ -265,7 +265,7 @@ Friend Class AU4x8206
             wb, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
             ' The checks after this one use wb, so they are only reached once the workbook was
             ' found.
-            If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.isReady Then
+            If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return State
             End If
@@ -273,49 +273,49 @@ Friend Class AU4x8206
             ' vérifie l'état de "l'hide" du workbook (et corrige si nécessaire...)
             State = My.Component.PreTest.IsWorkBookHide _
             (Resources, Resources.GetStringValue("File_DestinationName_1"))
-            If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.isReady Then
+            If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return State
             End If
 
             ' vérifie que le workbook est bien actif
             State = My.Component.PreTest.IsWorkBookActive(Resources, wb)
-            If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.isReady Then
+            If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return State
             End If
 
             ' vérifie que le nombre de sheets (feuilles) est OK
             State = My.Component.PreTest.IsSheetNumberOK(Resources, wb, workbookManager.SheetsCount)
-            If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.isReady Then
+            If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return State
             End If
 
             ' vérifie que le nom de chacune des sheets est OK
             State = My.Component.PreTest.IsSheetsNameOK(Resources, wb, workbookManager.SheetsNames)
-            If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.isReady Then
+            If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return State
             End If
 
             ' vérifie que la feuille 1 est active
-            State = My.Component.PreTest.IsSheetActive(Resources, CType(wb.Sheets(1), Excel.Worksheet))
-            If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.isReady Then
+            State = My.Component.PreTest.IsSheetActive(Resources, CType(wb.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet))
+            If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return State
             End If
 
             ' Vérifie que la plage G9:G10 est active pour la feuille 1
             State = My.Component.PreTest.IsValidCell _
-                (Resources, CType(wb.Sheets(1), Excel.Worksheet), New String() {"G9:G10"})
-            If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.isReady Then
+                (Resources, CType(wb.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet), New String() {"G9:G10"})
+            If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return State
             End If
 
-            Dim Ws As Excel.Worksheet = Nothing
-            Ws = CType((My.Component.ApplicationManager.Application.ActiveWorkbook.Sheets(1)), Excel.Worksheet)
+            Dim Ws As Microsoft.Office.Interop.Excel.Worksheet = Nothing
+            Ws = CType((My.Component.ApplicationManager.Application.ActiveWorkbook.Sheets(1)), Microsoft.Office.Interop.Excel.Worksheet)
             ' Controle que la modification a été faite
             If Ws.Range("G9").Value IsNot Nothing And Ws.Range("G10").Value IsNot Nothing Then
                 ' Indexes 0 and 1 depend on G9 being added before G10 in InitComplete. On a
@@ -333,13 +333,13 @@ Friend Class AU4x8206
                     Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                     ' IsNotReady with a message keeps the learner in the exercise instead of
                     ' scoring a sheet whose source cells were altered.
-                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.IsNotReady, message)
+                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ko, message)
                 End If
             End If
 
             ' Controle des commentaires et des celllules actives
             State = My.Component.PreTest.IsCommentOK(Resources, wb, workbookManager.CommentCells)
-            If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.isReady Then
+            If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return State
             End If
@@ -365,8 +365,8 @@ Friend Class AU4x8206
 
 #Region " Test "
     Public Overrides Function Test(ByRef result As Interfaces.AssignedUnit.Result) As AssignedUnit.ReadyState
-        Dim wb As Excel.Workbook = Nothing
-        Dim ws As Excel.Worksheet = Nothing
+        Dim wb As Microsoft.Office.Interop.Excel.Workbook = Nothing
+        Dim ws As Microsoft.Office.Interop.Excel.Worksheet = Nothing
         ' The result is replaced before the Try. The caller never gets back the Result it
         ' passed in, even when a check throws.
         result = New Interfaces.AssignedUnit.Result
@@ -378,10 +378,10 @@ Friend Class AU4x8206
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_D")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.isReady)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
-            ws = CType(wb.Sheets(1), Excel.Worksheet)
+            ws = CType(wb.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet)
 
             ' Empty cells come back from interop as Nothing, and the ToString calls below
             ' would throw on them. Any of the four being empty is therefore scored here rather
@@ -391,7 +391,7 @@ Friend Class AU4x8206
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_SRF")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.isReady)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Le test s'assure que la saisie clavier soit correcte
@@ -400,7 +400,7 @@ Friend Class AU4x8206
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_SRF")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.isReady)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Le test s'assure que la cellule ne contienne pas de formule
@@ -409,7 +409,7 @@ Friend Class AU4x8206
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.isReady)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Le test s'assure que la cellule soit en format de valeur standard
@@ -417,7 +417,7 @@ Friend Class AU4x8206
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_C")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.isReady)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Le test s'assure que l'utilisateur ai bien modifier les cellules
@@ -426,7 +426,7 @@ Friend Class AU4x8206
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_E")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_E")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.isReady)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Each check above ends the test at its first failure with score 0. Scores are
@@ -451,7 +451,7 @@ Friend Class AU4x8206
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
         ' Every outcome returns isReady, and the score alone carries the verdict. Blocking the
         ' learner before scoring happens in PreTest, not here.
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.isReady)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 #End Region
 
@@ -461,13 +461,13 @@ Friend Class AU4x8206
         Try
             Dim State As AssignedUnit.ReadyState
             State = My.Component.TestComplete.CommonTasks(Me.Resources)
-            If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.isReady Then
+            If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Files are closed on an interruption only. Any other non-ready state returns
                 ' without cleanup.
-                If State.ReadyState = AssignedUnit.ReadyState.EnuReadyState.IsInterrupted Then
+                If State.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim Resultat As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders( _
                         Paths(Me.Resources), Paths.TemplateFolder(Resources), Me.Resources)
-                    If Resultat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.isReady Then
+                    If Resultat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return Resultat
                     End If
@@ -478,7 +478,7 @@ Friend Class AU4x8206
 
             ' vérifie que l'application n'est pas en mode édition
             State = My.Component.PreTest.IsInEditMode(Resources)
-            If State.ReadyState <> ReadyState.EnuReadyState.isReady Then
+            If State.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return State
             End If
@@ -489,7 +489,7 @@ Friend Class AU4x8206
 
             ' Fermeture des autres fichiers
             State = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.isReady Then
+            If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return State
             End If
@@ -498,7 +498,7 @@ Friend Class AU4x8206
             My.Component.TestComplete.RestoreUserParameters(userParameters)
             State = My.Component.TestComplete.CloseAllFilesInJalralorFolders( _
                         Paths(Me.Resources), Paths.TemplateFolder(Resources), Me.Resources)
-            If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.isReady Then
+            If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return State
             End If
@@ -528,9 +528,9 @@ Friend Class AU4x8206
 #Region " CheckRangeName "
 
     Private Function checkRangeName _
-    (ByVal workbook As Excel.Workbook, ByVal rangeAddress As String, ByVal includeRange As Boolean) As Boolean
+    (ByVal workbook As Microsoft.Office.Interop.Excel.Workbook, ByVal rangeAddress As String, ByVal includeRange As Boolean) As Boolean
         Tools.TraceHelp.DebutTrace(Me.GetType.ToString, "checkRangeName")
-        Dim n As Excel.Name = Nothing
+        Dim n As Microsoft.Office.Interop.Excel.Name = Nothing
         Try
             If workbook.Names.Count > 0 Then
                 For Each n In workbook.Names
@@ -579,7 +579,7 @@ Friend Class AU4x8206
 #Region " HasCorrectFormat "
 
     Private Function HasCorrectFormat _
-    (ByVal sheet As Excel.Worksheet) As Boolean
+    (ByVal sheet As Microsoft.Office.Interop.Excel.Worksheet) As Boolean
         Tools.TraceHelp.DebutTrace(Me.GetType.ToString, "HasCorrectFormat")
         Try
             ' Z10000 is read as the sheet's default number format. The check relies on that

@@ -60,7 +60,7 @@ Friend Class AU4x8208
             Dim rsReadyState As ReadyState
 
             'Vérifie que l'application utilisant le composant est autorisée
-            rsReadyState = V2016.Excel.My.Component.PreInit.IsValidApplication(Resources)
+            rsReadyState = V2016.Excel.AssignedUnits.My.Component.PreInit.IsValidApplication(Resources)
             ' An early return skips CommonTasks and the saving of user parameters.
             If rsReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
@@ -69,12 +69,12 @@ Friend Class AU4x8208
 
             Dim strApplicationProcessName As String = Resources.ApplicationProcessName
 
-            Dim objAU101 As V2016.Excel.My.Component.PreInit.AU101 = Nothing
+            Dim objAU101 As V2016.Excel.AssignedUnits.My.Component.PreInit.AU101 = Nothing
 
-            V2016.Excel.My.Component.PreInit.CommonTasks(strApplicationProcessName, objAU101)
+            V2016.Excel.AssignedUnits.My.Component.PreInit.CommonTasks(strApplicationProcessName, objAU101)
 
             'Sauvegarder les paramètres utilisateurs Application, workBook, sheet
-            userParameters = V2016.Excel.My.Component.PreInit.SaveUserParameters
+            userParameters = V2016.Excel.AssignedUnits.My.Component.PreInit.SaveUserParameters
 
         Catch ex As WindowsApplicationException
             ' This exception already carries its own error number, so it is rethrown
@@ -103,31 +103,31 @@ Friend Class AU4x8208
         Const enumNiveauTraceCourant As TraceHelp.enuNiveauTrace = TraceHelp.enuNiveauTrace.NiveauErreur
         TraceHelp.DebutTrace(Me.GetType.ToString, "Init")
 
-        Dim myFileInfos As Component.FileInfos
+        Dim myFileInfos As Client.Plugin.Base.Component.FileInfos
 
         Try
 
             ' The learner works on a copy in the destination folder. TestComplete later checks
             ' that the originals in the Source and Template folders are unchanged.
-            Dim myDestinationFoderInfo As New Component.FolderInfos With {.SourceFolder = Me.Paths.SourceFilePath, .DestinationFolder = Me.Paths(Resources)}
+            Dim myDestinationFoderInfo As New Client.Plugin.Base.Component.FolderInfos With {.SourceFolder = Me.Paths.SourceFilePath, .DestinationFolder = Me.Paths(Resources)}
 
-            myFileInfos = New Component.FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
+            myFileInfos = New Client.Plugin.Base.Component.FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
             myDestinationFoderInfo.FileInfosList.Add(myFileInfos)
 
             ' Must run before Open, which opens the copied file.
-            Component.FileSystem.FileCopy(myDestinationFoderInfo)
+            Client.Plugin.Base.Component.FileSystem.FileCopy(myDestinationFoderInfo)
 
-            Dim _WorkBook As Microsoft.Office.Interop.Excel.Workbook = V2016.Excel.My.Component.ApplicationManager.Application.Workbooks.Open(Me.Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")))
+            Dim _WorkBook As Microsoft.Office.Interop.Excel.Workbook = V2016.Excel.AssignedUnits.My.Component.ApplicationManager.Application.Workbooks.Open(Me.Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")))
             _WorkBook.Activate()
             If _WorkBook IsNot Nothing Then
 
                 ' Maximises the window so that the sheet is fully visible to the learner.
-                V2016.Excel.My.Component.ApplicationManager.Application.ActiveWindow.WindowState = XlWindowState.xlMaximized
+                V2016.Excel.AssignedUnits.My.Component.ApplicationManager.Application.ActiveWindow.WindowState = XlWindowState.xlMaximized
 
             End If
 
             ' Runs only after the workbook has been opened and activated.
-            V2016.Excel.My.Component.Init.FinalTasks(Paths(Resources))
+            V2016.Excel.AssignedUnits.My.Component.Init.FinalTasks(Paths(Resources))
 
         Catch ex As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
@@ -156,7 +156,7 @@ Friend Class AU4x8208
 
         Try
             ' Relies on Init having activated the copied workbook.
-            _WorkBook = V2016.Excel.My.Component.ApplicationManager.Application.ActiveWorkbook
+            _WorkBook = V2016.Excel.AssignedUnits.My.Component.ApplicationManager.Application.ActiveWorkbook
 
             With workbookManager.CommentCells
 
@@ -171,7 +171,7 @@ Friend Class AU4x8208
             End With
             ' PreTest checks the comments against this same list, so both phases see identical
             ' entries.
-            V2016.Excel.My.Component.InitComplete.CreateComment(Resources, _WorkBook, workbookManager.CommentCells)
+            V2016.Excel.AssignedUnits.My.Component.InitComplete.CreateComment(Resources, _WorkBook, workbookManager.CommentCells)
 
             With workbookManager.ActiveCells
 
@@ -184,7 +184,7 @@ Friend Class AU4x8208
 
             End With
 
-            V2016.Excel.My.Component.InitComplete.ActiveCell(Resources, _WorkBook, workbookManager.ActiveCells)
+            V2016.Excel.AssignedUnits.My.Component.InitComplete.ActiveCell(Resources, _WorkBook, workbookManager.ActiveCells)
 
             ' Records the layout as it was after Init. PreTest rejects the workbook if the
             ' learner has added, removed or renamed sheets.
@@ -200,7 +200,7 @@ Friend Class AU4x8208
 
             ' Saves the working copy so that the file on disk holds the comments and
             ' selections set above.
-            V2016.Excel.My.Component.ApplicationManager.Application.ActiveWorkbook.Save()
+            V2016.Excel.AssignedUnits.My.Component.ApplicationManager.Application.ActiveWorkbook.Save()
 
         Catch ex As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
@@ -235,73 +235,73 @@ Friend Class AU4x8208
 
             ' Each check returns its non-Ok state at once, and the checks after it are
             ' skipped.
-            rsReadyState = V2016.Excel.My.Component.PreTest.CommonTasks(Resources)
+            rsReadyState = V2016.Excel.AssignedUnits.My.Component.PreTest.CommonTasks(Resources)
             If rsReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rsReadyState
             End If
 
             'Activer l'application
-            V2016.Excel.My.Component.ApplicationManager.Activate()
+            V2016.Excel.AssignedUnits.My.Component.ApplicationManager.Activate()
 
             'Vérifier que Office est en mode édition
-            rsReadyState = V2016.Excel.My.Component.PreTest.IsInEditMode(Resources)
+            rsReadyState = V2016.Excel.AssignedUnits.My.Component.PreTest.IsInEditMode(Resources)
             If rsReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rsReadyState
             End If
 
             'récupérer le worbook utilisés (1 maxi)
-            rsReadyState = V2016.Excel.My.Component.PreTest.GetWorkBook(Resources, _WorkBook, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
+            rsReadyState = V2016.Excel.AssignedUnits.My.Component.PreTest.GetWorkBook(Resources, _WorkBook, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
             If rsReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rsReadyState
             End If
 
             'vérifie que les workbooks ouverts au début de l'UA sont toujours cachés.
-            rsReadyState = V2016.Excel.My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
+            rsReadyState = V2016.Excel.AssignedUnits.My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
             If rsReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rsReadyState
             End If
 
             'Vérifie que le workbook est le workBook actif
-            rsReadyState = V2016.Excel.My.Component.PreTest.IsWorkBookActive(Resources, _WorkBook)
+            rsReadyState = V2016.Excel.AssignedUnits.My.Component.PreTest.IsWorkBookActive(Resources, _WorkBook)
             If rsReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rsReadyState
             End If
 
             'Vérifie que le nombre de feuilles du workbook est OK.
-            rsReadyState = V2016.Excel.My.Component.PreTest.IsSheetNumberOK(Resources, _WorkBook, workbookManager.SheetsCount)
+            rsReadyState = V2016.Excel.AssignedUnits.My.Component.PreTest.IsSheetNumberOK(Resources, _WorkBook, workbookManager.SheetsCount)
             If rsReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rsReadyState
             End If
 
             'Vérifie que le nom des feuilles est OK.
-            rsReadyState = V2016.Excel.My.Component.PreTest.IsSheetsNameOK(Resources, _WorkBook, workbookManager.SheetsNames)
+            rsReadyState = V2016.Excel.AssignedUnits.My.Component.PreTest.IsSheetsNameOK(Resources, _WorkBook, workbookManager.SheetsNames)
             If rsReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rsReadyState
             End If
 
             'Vérifie que la bonne sheet est active pour le pré-test
-            rsReadyState = V2016.Excel.My.Component.PreTest.IsSheetActive(Resources, _WorkBook.Sheets(1))
+            rsReadyState = V2016.Excel.AssignedUnits.My.Component.PreTest.IsSheetActive(Resources, _WorkBook.Sheets(1))
             If rsReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rsReadyState
             End If
 
             'Vérifier que la cellule A5 ne contient pas de données
-            rsReadyState = V2016.Excel.My.Component.PreTest.IsEmptyCell(Resources, _WorkBook.Sheets(1), {"A5"})
+            rsReadyState = V2016.Excel.AssignedUnits.My.Component.PreTest.IsEmptyCell(Resources, _WorkBook.Sheets(1), {"A5"})
             If rsReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rsReadyState
             End If
 
             'Vérifie les commentaires des cellules
-            rsReadyState = V2016.Excel.My.Component.PreTest.IsCommentOK(Resources, _WorkBook, workbookManager.CommentCells)
+            rsReadyState = V2016.Excel.AssignedUnits.My.Component.PreTest.IsCommentOK(Resources, _WorkBook, workbookManager.CommentCells)
             If rsReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rsReadyState
@@ -336,7 +336,7 @@ Friend Class AU4x8208
         result = New AssignedUnit.Result()
         ' This call sits outside the Try, so a failure here is not wrapped with the Test error
         ' number.
-        _WorkBook = V2016.Excel.My.Component.ApplicationManager.Application.ActiveWorkbook
+        _WorkBook = V2016.Excel.AssignedUnits.My.Component.ApplicationManager.Application.ActiveWorkbook
 
         Const enumNiveauTraceCourant As TraceHelp.enuNiveauTrace = TraceHelp.enuNiveauTrace.NiveauTout
         TraceHelp.DebutTrace(Me.GetType.ToString, "Test")
@@ -408,14 +408,14 @@ Friend Class AU4x8208
 
             Dim rsReadyState As ReadyState
 
-            rsReadyState = V2016.Excel.My.Component.TestComplete.CommonTasks(Resources)
+            rsReadyState = V2016.Excel.AssignedUnits.My.Component.TestComplete.CommonTasks(Resources)
             ' A Warning first closes the files in the working and template folders before the
             ' warning is returned. Any other non-Ok state returns straight away.
             If rsReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
-                If rsReadyState.ReadyState = ReadyState.EnuReadyState.Warning Then
+                If rsReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
                     Dim commonRsReadyState As ReadyState
 
-                    commonRsReadyState = V2016.Excel.My.Component.TestComplete.CloseAllFilesInJalralorFolders(
+                    commonRsReadyState = V2016.Excel.AssignedUnits.My.Component.TestComplete.CloseAllFilesInJalralorFolders(
                         Paths(Resources),
                         Paths.TemplateFolder(Resources),
                         Resources)
@@ -432,17 +432,17 @@ Friend Class AU4x8208
             End If
 
             'Vérifier que Office est en mode édition
-            rsReadyState = V2016.Excel.My.Component.PreTest.IsInEditMode(Resources)
+            rsReadyState = V2016.Excel.AssignedUnits.My.Component.PreTest.IsInEditMode(Resources)
             If rsReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return rsReadyState
             End If
 
             'Dans tous les cas (fermer ou non le fichier sans modification) , fermer les fichiers de la mission
-            V2016.Excel.My.Component.TestComplete.CloseWorkingFile(Resources, 1, True)
+            V2016.Excel.AssignedUnits.My.Component.TestComplete.CloseWorkingFile(Resources, 1, True)
 
             'Fermer tous les fichiers ouverts sauf le bureau
-            rsReadyState = V2016.Excel.My.Component.TestComplete.CloseOtherFiles(Resources)
+            rsReadyState = V2016.Excel.AssignedUnits.My.Component.TestComplete.CloseOtherFiles(Resources)
             ' Order: close the working file, close the other files, restore the learner's
             ' Excel settings, then check the original files.
             If rsReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
@@ -452,10 +452,10 @@ Friend Class AU4x8208
 
 
             'restaurer les données utilisateur
-            V2016.Excel.My.Component.TestComplete.RestoreUserParameters(Me.userParameters)
+            V2016.Excel.AssignedUnits.My.Component.TestComplete.RestoreUserParameters(Me.userParameters)
 
             'Vérifier que les fichiers des dossiers Source et Template (les originaux) ne sont pas modifiés (pas de sauvegarde)
-            rsReadyState = V2016.Excel.My.Component.TestComplete.CloseAllFilesInJalralorFolders(
+            rsReadyState = V2016.Excel.AssignedUnits.My.Component.TestComplete.CloseAllFilesInJalralorFolders(
                 Paths(Resources),
                 Paths.TemplateFolder(Resources),
                 Resources)

@@ -375,7 +375,7 @@ Class AU4x8210
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 FinTrace(MyBase.GetType().ToString, "Test", "Html_Response_B")
-                Return New AU.ReadyState(AU.ReadyState.EnuReadyState.Success)
+                Return New AU.ReadyState(AU.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Test si le texte est sur une seul ligne
@@ -388,12 +388,12 @@ Class AU4x8210
                     result.Score = 0
                     result.Message = Resources.GetStringValue("Html_Response_SRF")
                     FinTrace(MyBase.GetType().ToString, "Test", "Html_Response_SRF")
-                    Return New AU.ReadyState(AU.ReadyState.EnuReadyState.Success)
+                    Return New AU.ReadyState(AU.ReadyState.EnuReadyState.Ok)
                 Else
                     result.Score = 0
                     result.Message = Resources.GetStringValue("Html_Response_F")
                     FinTrace(MyBase.GetType().ToString, "Test", "Html_Response_F")
-                    Return New AU.ReadyState(AU.ReadyState.EnuReadyState.Success)
+                    Return New AU.ReadyState(AU.ReadyState.EnuReadyState.Ok)
                 End If
             End If
 
@@ -403,7 +403,7 @@ Class AU4x8210
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_D")
                 FinTrace(MyBase.GetType().ToString, "Test", "Html_Response_D")
-                Return New AU.ReadyState(AU.ReadyState.EnuReadyState.Success)
+                Return New AU.ReadyState(AU.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Test si la valeur de la cellule est conforme
@@ -415,7 +415,7 @@ Class AU4x8210
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_C").Replace("#1", valueCell)
                 FinTrace(MyBase.GetType().ToString, "Test", "Html_Response_C")
-                Return New AU.ReadyState(AU.ReadyState.EnuReadyState.Success)
+                Return New AU.ReadyState(AU.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Test si le texte du retour a la ligne est correctement placé
@@ -423,7 +423,7 @@ Class AU4x8210
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_E")
                 FinTrace(MyBase.GetType().ToString, "Test", "Html_Response_E")
-                Return New AU.ReadyState(AU.ReadyState.EnuReadyState.Success)
+                Return New AU.ReadyState(AU.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Reached only after the empty, break count, text and position checks have all passed,
@@ -455,7 +455,7 @@ Class AU4x8210
 
         FinTrace(MyBase.GetType().ToString, "Test", "Ok")
         ' Success is returned for every graded outcome, whatever the score.
-        Return New AU.ReadyState(AU.ReadyState.EnuReadyState.Success)
+        Return New AU.ReadyState(AU.ReadyState.EnuReadyState.Ok)
 
     End Function
 

@@ -70,7 +70,7 @@ Friend Class AU4x8211
 			' If the application check does not return Yes, PreInit stops and returns that
 			' state without saving user parameters.
 			Dim statesValidApplication As AssignedUnit.ReadyState = My.Component.PreInit.IsValidApplication(Resources)
-			If (statesValidApplication.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes) Then
+			If (statesValidApplication.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 				Call TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
 				Return statesValidApplication
 			End If
@@ -242,7 +242,7 @@ Friend Class AU4x8211
 			' The checks run in order and stop at the first state that is not Yes, so only
 			' that first problem is reported.
 			states = My.Component.PreTest.CommonTasks(Resources)
-			If states.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes Then
+			If states.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Call TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
 				Return states
 			End If
@@ -250,7 +250,7 @@ Friend Class AU4x8211
 			ApplicationManager.Activate()
 
 			states = My.Component.PreTest.IsInEditMode(Resources)
-			If states.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes Then
+			If states.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Call TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
 				Return states
 			End If
@@ -258,34 +258,34 @@ Friend Class AU4x8211
 			' oWb1 has no other assignment in PreTest. Every check below that uses it depends
 			' on this call having filled it.
 			states = My.Component.PreTest.GetWorkBook(Resources, oWb1, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-			If states.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes Then
+			If states.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Call TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
 				Return states
 			End If
 
 			states = My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
-			If states.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes Then
+			If states.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Call TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
 				Return states
 			End If
 
 
 			states = My.Component.PreTest.IsWorkBookActive(Resources, oWb1)
-			If states.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes Then
+			If states.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Call TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
 				Return states
 			End If
 
 			' - on vérifie le nombre de feuilles du classeur
 			states = My.Component.PreTest.IsSheetNumberOK(Resources, oWb1, workbookManager.SheetsCount)
-			If states.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes Then
+			If states.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Call TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
 				Return states
 			End If
 
 			' - on vérifie le nom des feuilles du classeur
 			states = My.Component.PreTest.IsSheetsNameOK(Resources, oWb1, workbookManager.SheetsNames)
-			If states.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes Then
+			If states.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Call TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
 				Return states
 			End If
@@ -294,14 +294,14 @@ Friend Class AU4x8211
 			' Sheet 1 is the sheet checked for being active and the sheet graded.
 			oWSh1 = oWb1.Sheets(1)
 			states = My.Component.PreTest.IsSheetActive(Resources, oWSh1)
-			If states.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes Then
+			If states.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Call TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
 				Return states
 			End If
 
 			' - on vérifie que vos commentaires sont en place 
 			states = My.Component.PreTest.IsCommentOK(Resources, oWb1, workbookManager.CommentCells)
-			If states.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes Then
+			If states.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Call TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
 				Return states
 			End If
@@ -310,13 +310,13 @@ Friend Class AU4x8211
 			' Both checks are given H12:I12, the range that Test grades. Changing the range in
 			' one place means changing it in Test and in oRangeStyleCorrect too.
 			states = My.Component.PreTest.IsEmptyCell(Resources, oWb1.Sheets(1), {"H12:I12"})
-			If states.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes Then
+			If states.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Call TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
 				Return states
 			End If
 
 			states = My.Component.PreTest.HasMergedCell(Resources, oWb1.Sheets(1), {"H12:I12"})
-			If states.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes Then
+			If states.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Call TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
 				Return states
 			End If
@@ -377,7 +377,7 @@ Friend Class AU4x8211
 				result.Score = 0
 				result.Message = Resources.GetStringValue("Html_Response_SRF")
 				Call TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_SRF")
-				Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Yes)
+				Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 			End If
 
 			' The names are lowered on both sides, so a style whose name differs only in case
@@ -386,7 +386,7 @@ Friend Class AU4x8211
 				result.Score = 0
 				result.Message = Resources.GetStringValue("Html_Response_SRF")
 				Call TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_SRF")
-				Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Yes)
+				Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 			End If
 
 			' G11:J13 is 4 columns by 3 rows, 12 cells. oRangeStyleCorrect skips H12 and I12,
@@ -396,7 +396,7 @@ Friend Class AU4x8211
 				result.Score = 0
 				result.Message = Resources.GetStringValue("Html_Response_B")
 				Call TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
-				Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Yes)
+				Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 			End If
 
 			result.Score = 100
@@ -420,7 +420,7 @@ Friend Class AU4x8211
 		End Try
 
 		Call TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
-		Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Yes)
+		Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
 	End Function
 
@@ -434,12 +434,12 @@ Friend Class AU4x8211
 		Try
 			Dim states As AssignedUnit.ReadyState
 			states = My.Component.TestComplete.CommonTasks(Resources)
-			If states.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes Then
-				If states.ReadyState = AssignedUnit.ReadyState.EnuReadyState.No Then
+			If states.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+				If states.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
 					' A No state triggers a purge of the Jalralor folders before returning. If
 					' the purge itself fails, its state is returned instead.
 					Dim auReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-					If auReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes Then
+					If auReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 						Call TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
 						Return auReadyState
 					End If
@@ -450,7 +450,7 @@ Friend Class AU4x8211
 
 
 			states = My.Component.PreTest.IsInEditMode(Resources)
-			If states.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes Then
+			If states.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Call TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
 				Return states
 			End If
@@ -460,7 +460,7 @@ Friend Class AU4x8211
 			My.Component.TestComplete.CloseWorkingFile(Resources, 1, True)
 
 			states = My.Component.TestComplete.CloseOtherFiles(Resources)
-			If states.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes Then
+			If states.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Call TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
 				Return states
 			End If
@@ -472,7 +472,7 @@ Friend Class AU4x8211
 			' On effectue une purge finale des fichiers JalralorTemplate et JalralorApi
 			'-----------------------------------------------------------------
 			states = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-			If states.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes Then
+			If states.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Call TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
 				Return states
 			End If

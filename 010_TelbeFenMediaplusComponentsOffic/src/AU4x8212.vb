@@ -118,7 +118,7 @@ Friend Class AU4x8212
 
         Try
             'Dossiers admission
-            Dim fdsDossiers As New Component.FolderInfos
+            Dim fdsDossiers As New Client.Plugin.Base.Component.FolderInfos
             fdsDossiers.SourceFolder = Me.Paths.SourceFilePath
             fdsDossiers.DestinationFolder = Me.Paths(Me.Resources)
 
@@ -132,14 +132,14 @@ Friend Class AU4x8212
             FileSystem.FileCopy(fdsDossiers)
 
             'Open the File To Activate it
-            Dim wb As Excel.Workbook = My.Component.ApplicationManager.Application.Workbooks.Open(Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")))
+            Dim wb As Microsoft.Office.Interop.Excel.Workbook = My.Component.ApplicationManager.Application.Workbooks.Open(Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")))
 
             'Activate The book
             wb.Activate()
 
             'Maximize the window
             If wb IsNot Nothing Then
-                My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Excel.XlWindowState.xlMaximized
+                My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Microsoft.Office.Interop.Excel.XlWindowState.xlMaximized
             End If
 
             'Tache de fin
@@ -174,7 +174,7 @@ Friend Class AU4x8212
 
     Public Overrides Function InitComplete() As ReadyState
 
-        Dim workbook As Excel.Workbook = Nothing
+        Dim workbook As Microsoft.Office.Interop.Excel.Workbook = Nothing
         TraceHelp.DebutTrace(Me.GetType().ToString(), "InitComplete")
 
 
@@ -217,7 +217,7 @@ Friend Class AU4x8212
 
             'Set The SheetsNames
             For i = 1 To workbook.Sheets.Count
-                Me.workbookManager.SheetsNames.Add(CType(workbook.Sheets(i), Excel.Worksheet).Name)
+                Me.workbookManager.SheetsNames.Add(CType(workbook.Sheets(i), Microsoft.Office.Interop.Excel.Worksheet).Name)
             Next
 
             'save the document
@@ -253,7 +253,7 @@ Friend Class AU4x8212
 
     Public Overrides Function PreTest() As ReadyState
 
-        Dim workbook As Excel.Workbook = Nothing
+        Dim workbook As Microsoft.Office.Interop.Excel.Workbook = Nothing
         TraceHelp.DebutTrace(Me.GetType.ToString(), "PreTest")
 
         Try
@@ -312,7 +312,7 @@ Friend Class AU4x8212
             End If
 
             'is correct sheet Selected
-            rs = My.Component.PreTest.IsSheetActive(Me.Resources, CType(workbook.Sheets(1), Excel.Worksheet))
+            rs = My.Component.PreTest.IsSheetActive(Me.Resources, CType(workbook.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet))
             If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return rs
@@ -327,7 +327,7 @@ Friend Class AU4x8212
             End If
 
             'Is Cell Empty
-            rs = My.Component.PreTest.IsEmptyCell(Me.Resources, CType(workbook.Sheets(1), Excel.Worksheet), New String() {"K5"})
+            rs = My.Component.PreTest.IsEmptyCell(Me.Resources, CType(workbook.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet), New String() {"K5"})
             If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return rs
@@ -336,25 +336,25 @@ Friend Class AU4x8212
             ' Range.HasFormula comes back as Object, hence the conversion. A typed constant in
             ' K5 passes the empty-cell check but is stopped here with a warning instead of
             ' being graded.
-            If Not Convert.ToBoolean(CType(workbook.Sheets(1), Excel.Worksheet).Range("K5").HasFormula) Then
+            If Not Convert.ToBoolean(CType(workbook.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet).Range("K5").HasFormula) Then
                 Dim msgbcontent As New TelbeFen.Mediaplus.Client.Plugin.Base.V1.Forms.MessageBoxContent
                 msgbcontent.Title = Me.Resources.GetStringValue("MessageBox_Title_Warning")
                 msgbcontent.Buttons = Windows.Forms.MessageBoxButtons.OK
                 msgbcontent.Icon = Windows.Forms.MessageBoxIcon.Exclamation
                 msgbcontent.Message = Me.Resources.GetStringValue("General_Message_D")
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
-                Return New ReadyState(ReadyState.EnuReadyState.Warning, msgbcontent)
+                Return New ReadyState(ReadyState.EnuReadyState.Ko, msgbcontent)
             End If
 
             'is IsTypeCellsOk
-            rs = My.Component.PreTest.TypeCellsOk(Me.Resources, CType(workbook.Sheets(1), Excel.Worksheet), New String() {"K5"}, "Double", False)
+            rs = My.Component.PreTest.TypeCellsOk(Me.Resources, CType(workbook.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet), New String() {"K5"}, "Double", False)
             If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return rs
             End If
 
             'is ValueZeroInCells
-            rs = My.Component.PreTest.valueZeroInCells(Me.Resources, CType(workbook.Sheets(1), Excel.Worksheet), New String() {"L5:L11"})
+            rs = My.Component.PreTest.valueZeroInCells(Me.Resources, CType(workbook.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet), New String() {"L5:L11"})
             If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return rs
@@ -387,7 +387,7 @@ Friend Class AU4x8212
 
     Public Overrides Function Test(ByRef result As AssignedUnit.Result) As ReadyState
 
-        Dim ws As Excel.Workbook = Nothing
+        Dim ws As Microsoft.Office.Interop.Excel.Workbook = Nothing
         Dim results As String = ""
         ' A fresh Result is assigned before anything else, so every exit path, including a
         ' thrown exception, leaves the caller with a new object.
@@ -403,7 +403,7 @@ Friend Class AU4x8212
         Try
 
             'Get the cell Value
-            results = CType(ws.Sheets(1), Excel.Worksheet).Range("K5").Formula.ToString
+            results = CType(ws.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet).Range("K5").Formula.ToString
 
             ' Accepts only =J5*I12, with or without a $ before either column or row of either
             ' reference. The checks below then sort the accepted forms by how I12 is locked.
@@ -515,7 +515,7 @@ Friend Class AU4x8212
             If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' Only a Failed state closes the files in the plug-in folders before
                 ' returning. Other non-Ok states return with the files left open.
-                If rs.ReadyState = ReadyState.EnuReadyState.Failed Then
+                If rs.ReadyState = ReadyState.EnuReadyState.Ko Then
                     'Fermer tous les Fichiers du dossier Jalralor du Bureau
                     Dim HideJalralor As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If HideJalralor.ReadyState <> ReadyState.EnuReadyState.Ok Then

@@ -80,7 +80,7 @@ Class AU4x8213
             funcResult = My.Component.PreInit.IsValidApplication(MyBase.Resources)
             ' An early return skips saving the user parameters and the base PreInit, so
             ' userParameters stays Nothing.
-            If funcResult.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If funcResult.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return funcResult
             End If
@@ -289,7 +289,7 @@ Class AU4x8213
             'Déclanche les vérifications communes 
             funcResult = My.Component.PreTest.CommonTasks(Me.Resources)
 
-            If funcResult.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If funcResult.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return funcResult
             End If
@@ -299,7 +299,7 @@ Class AU4x8213
             'Vérifie si on est en mode édition
             funcResult = My.Component.PreTest.IsInEditMode(MyBase.Resources)
 
-            If funcResult.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If funcResult.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return funcResult
             End If
@@ -307,7 +307,7 @@ Class AU4x8213
             ' vérifie si le classeur est le bon pour appliquer le test.
             funcResult = My.Component.PreTest.GetWorkBook(MyBase.Resources, workbook, Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Me.Paths)
 
-            If funcResult.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If funcResult.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return funcResult
             End If
@@ -315,7 +315,7 @@ Class AU4x8213
             ' vérifie si le classeur de la cible est ouvert en caché ou non. 
             funcResult = My.Component.PreTest.IsWorkBookHide(MyBase.Resources, MyBase.Resources.GetStringValue("File_DestinationName_1"))
 
-            If funcResult.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If funcResult.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return funcResult
             End If
@@ -323,7 +323,7 @@ Class AU4x8213
             ' vérifie si le classeur de la cible est actif. 
             funcResult = My.Component.PreTest.IsWorkBookActive(MyBase.Resources, workbook)
 
-            If funcResult.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If funcResult.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return funcResult
             End If
@@ -331,7 +331,7 @@ Class AU4x8213
             'vérifie si le nombre de feuille est bon
             funcResult = My.Component.PreTest.IsSheetNumberOK(MyBase.Resources, workbook, workbookManager.SheetsCount)
 
-            If funcResult.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If funcResult.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return funcResult
             End If
@@ -339,7 +339,7 @@ Class AU4x8213
             'vérifie si le Nom des feuilles est juste
             funcResult = My.Component.PreTest.IsSheetsNameOK(MyBase.Resources, workbook, workbookManager.SheetsNames)
 
-            If funcResult.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If funcResult.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return funcResult
             End If
@@ -347,7 +347,7 @@ Class AU4x8213
             'vérifie si la feuille est bien active
             funcResult = My.Component.PreTest.IsSheetActive(MyBase.Resources, workbook.Sheets(1))
 
-            If funcResult.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If funcResult.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return funcResult
             End If
@@ -355,7 +355,7 @@ Class AU4x8213
             'vérifie le type de cellule 
             funcResult = My.Component.PreTest.IsValidCell(MyBase.Resources, workbook.Sheets(1), New String() {"L5:L11"})
 
-            If funcResult.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If funcResult.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return funcResult
             End If
@@ -363,7 +363,7 @@ Class AU4x8213
             'verifie si le type est un Double 
             funcResult = My.Component.PreTest.TypeCellsOk(MyBase.Resources, workbook.Sheets(1), New String() {"L5:L11"}, "Double", False)
 
-            If funcResult.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If funcResult.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return funcResult
             End If
@@ -371,14 +371,14 @@ Class AU4x8213
             'vérifie si une des cellules n'est pas sur zéro 
             funcResult = My.Component.PreTest.valueZeroInCells(MyBase.Resources, workbook.Sheets(1), New String() {"L5:L11"})
 
-            If funcResult.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If funcResult.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return funcResult
             End If
 
             ' Verifie si TOUS les commentaires sont bien présents dans le fichier
             funcResult = My.Component.PreTest.IsCommentOK(MyBase.Resources, workbook, workbookManager.CommentCells)
-            If funcResult.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If funcResult.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return funcResult
             End If
@@ -433,7 +433,7 @@ Class AU4x8213
                 TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_SRF")
                 ' A failed check still returns Ready. The grade travels through result, not
                 ' through the ReadyState.
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' Vérifie si la cellule ne contient aucune formule.
@@ -441,7 +441,7 @@ Class AU4x8213
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_B")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' Compares C5 to C11 row by row with L5 to L11.
@@ -449,7 +449,7 @@ Class AU4x8213
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_SRF")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' Reached only when C5:C11 holds no error values and no formulas, and matches
@@ -458,7 +458,7 @@ Class AU4x8213
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_C")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             result.Score = 100
@@ -481,7 +481,7 @@ Class AU4x8213
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString(), "Test")
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.Ready)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.Ok)
 
     End Function
 #End Region
@@ -499,13 +499,13 @@ Class AU4x8213
             Dim funcResult As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Me.Resources)
 
             'fin de l'execution de ce test si le common n'est pas OK
-            If funcResult.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If funcResult.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' Only NoReady closes the files in the application folders before returning.
                 ' Any other non-Ready state returns with the files left as they are.
-                If funcResult.ReadyState = ReadyState.EnuReadyState.NoReady Then
+                If funcResult.ReadyState = ReadyState.EnuReadyState.Ko Then
                     Dim newReturnValue As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
 
-                    If newReturnValue.ReadyState <> ReadyState.EnuReadyState.Ready Then
+                    If newReturnValue.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                         Return newReturnValue
                     End If
@@ -515,7 +515,7 @@ Class AU4x8213
             End If
 
             funcResult = My.Component.PreTest.IsInEditMode(Me.Resources)
-            If funcResult.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If funcResult.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return funcResult
             End If
@@ -525,7 +525,7 @@ Class AU4x8213
 
             funcResult = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
 
-            If funcResult.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If funcResult.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return funcResult
             End If
@@ -535,7 +535,7 @@ Class AU4x8213
 
             ' fermeture des fichiers se trouvant dans les répertoires de l'application
             funcResult = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-            If funcResult.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If funcResult.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return funcResult
             End If

@@ -83,7 +83,7 @@ Friend Class AU4x8216
 
             '20201118 - DEV-20200240 - Changement de version Office 2016 --> Office 2019
             Dim eReadyState As AssignedUnit.ReadyState = My.Component.PreInit.IsValidApplication(Me.Resources)
-            If eReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If eReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return eReadyState
             End If
@@ -235,7 +235,7 @@ Friend Class AU4x8216
         Try
 
             eReadyState = My.Component.PreTest.CommonTasks(Me.Resources)
-            If eReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If eReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return eReadyState
             End If
@@ -245,26 +245,26 @@ Friend Class AU4x8216
             ApplicationManager.Activate()
 
             eReadyState = My.Component.PreTest.IsInEditMode(Me.Resources)
-            If eReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If eReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return eReadyState
             End If
 
             'verifie que le workbook existe
             eReadyState = My.Component.PreTest.GetWorkBook(Me.Resources, xlWorkbook, Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Me.Paths)
-            If eReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If eReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return eReadyState
             End If
 
             eReadyState = My.Component.PreTest.IsWorkBookHide(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1"))
-            If eReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If eReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return eReadyState
             End If
 
             eReadyState = My.Component.PreTest.IsWorkBookActive(Me.Resources, xlWorkbook)
-            If eReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If eReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return eReadyState
             End If
@@ -319,7 +319,7 @@ Friend Class AU4x8216
                 result.Message = Me.Resources.GetStringValue("Html_Response_A")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
 
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'on verifie que les 3 feuilles sont restées intactes et que la custom property est présente
@@ -327,7 +327,7 @@ Friend Class AU4x8216
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_A")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' This runs only after sheetsCorrect has passed. Excel sheet names are unique, so
@@ -338,7 +338,7 @@ Friend Class AU4x8216
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             result.Score = 100
@@ -362,7 +362,7 @@ Friend Class AU4x8216
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -378,13 +378,13 @@ Friend Class AU4x8216
         Try
             Dim eReadyState As AssignedUnit.ReadyState
             eReadyState = My.Component.TestComplete.CommonTasks(Me.Resources)
-            If eReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If eReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On a common-tasks failure, the forced close is still attempted. If the
                 ' forced close fails, its state is returned instead of the original one.
-                If eReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.CommonTestCompleteFailure Then
+                If eReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim eRetour As AssignedUnit.ReadyState
                     eRetour = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Resources), Me.Paths.TemplateFolder(Resources), Me.Resources)
-                    If eRetour.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                    If eRetour.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return eRetour
                     End If
@@ -394,7 +394,7 @@ Friend Class AU4x8216
             End If
 
             eReadyState = My.Component.PreTest.IsInEditMode(Me.Resources)
-            If eReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If eReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return eReadyState
             End If
@@ -404,7 +404,7 @@ Friend Class AU4x8216
 
             'on ferme tous les autres fichiers
             eReadyState = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If eReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If eReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return eReadyState
             End If
@@ -414,7 +414,7 @@ Friend Class AU4x8216
 
             'on force la fermeture des fichiers dans les dossiers \JALRALOR\
             eReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Resources), Me.Paths.TemplateFolder(Resources), Me.Resources)
-            If eReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If eReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return eReadyState
             End If

@@ -66,7 +66,7 @@ Friend Class AU4x8301
             ' Sélection de l'application
             _readyState = My.Component.PreInit.IsValidApplication(Me.Resources)
             ' A failed application check returns at once, and MyBase.PreInit is not called.
-            If _readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If _readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return _readyState
             End If
@@ -196,7 +196,7 @@ Friend Class AU4x8301
 
             ' Tâches communes du PreTest
             _readyState = My.Component.PreTest.CommonTasks(Me.Resources)
-            If _readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If _readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return _readyState
             End If
@@ -207,7 +207,7 @@ Friend Class AU4x8301
 
             ' Vérifie si on est en mode Edit
             _readyState = My.Component.PreTest.IsInEditMode(Me.Resources)
-            If _readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If _readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return _readyState
             End If
@@ -215,31 +215,31 @@ Friend Class AU4x8301
             ' The later checks all use _wkb, so they run only after this returns OK. Each check
             ' returns its own state at the first failure, and MyBase.PreTest is then skipped.
             _readyState = My.Component.PreTest.GetWorkBook(Me.Resources, _wkb, Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Me.Paths)
-            If _readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If _readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return _readyState
             End If
 
             _readyState = My.Component.PreTest.IsWorkBookHide(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1"))
-            If _readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If _readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return _readyState
             End If
 
             _readyState = My.Component.PreTest.IsWorkBookActive(Me.Resources, _wkb)
-            If _readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If _readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return _readyState
             End If
 
             _readyState = My.Component.PreTest.IsSheetNumberOK(Me.Resources, _wkb, workbookManager.SheetsCount)
-            If _readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If _readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return _readyState
             End If
 
             _readyState = My.Component.PreTest.IsSheetsNameOK(Me.Resources, _wkb, workbookManager.SheetsNames)
-            If _readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If _readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return _readyState
             End If
@@ -247,13 +247,13 @@ Friend Class AU4x8301
             ' B1 on the first sheet is the answer cell read by Test. It must be checked with the
             ' same address as in Test.
             _readyState = My.Component.PreTest.IsValidCell(Me.Resources, DirectCast(_wkb.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet), New String() {"B1"})
-            If _readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If _readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return _readyState
             End If
 
             _readyState = My.Component.PreTest.IsCommentOK(Me.Resources, _wkb, workbookManager.CommentCells)
-            If _readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If _readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return _readyState
             End If
@@ -293,7 +293,7 @@ Friend Class AU4x8301
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_SRF")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             _cellFormula = _common.SimplifiedSigns(_rangeCell.Formula.ToString)
@@ -306,7 +306,7 @@ Friend Class AU4x8301
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_B")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' A date typed as a constant passes this check but fails the formula check below and
@@ -315,7 +315,7 @@ Friend Class AU4x8301
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_SRF")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Only an exact match with the language's today function scores 100. Any other formula
@@ -324,7 +324,7 @@ Friend Class AU4x8301
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_C")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             Else
                 result.Score = 100
                 result.Message = Me.Resources.HtmlWellDone
@@ -347,7 +347,7 @@ Friend Class AU4x8301
 
         ' Reached only on the score-100 path. Every other outcome has already returned.
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 #End Region
 #Region "TestComplete"
@@ -357,12 +357,12 @@ Friend Class AU4x8301
             Dim _readyState As Client.Plugin.Base.AssignedUnit.ReadyState
 
             _readyState = My.Component.TestComplete.CommonTasks(Me.Resources)
-            If _readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If _readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' When the state is Out, the files in the working folders are closed first. A
                 ' failed close returns that close state instead of Out.
-                If _readyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Out Then
+                If _readyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim readyStateClosed As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-                    If readyStateClosed.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+                    If readyStateClosed.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return readyStateClosed
                     End If
@@ -373,7 +373,7 @@ Friend Class AU4x8301
 
             ' Vérifie si on est en mode Edit
             _readyState = My.Component.PreTest.IsInEditMode(Me.Resources)
-            If _readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If _readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return _readyState
             End If
@@ -382,7 +382,7 @@ Friend Class AU4x8301
             ' after both closes have succeeded.
             My.Component.TestComplete.CloseWorkingFile(Me.Resources, 1, True)
             _readyState = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If _readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If _readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return _readyState
             End If
@@ -392,7 +392,7 @@ Friend Class AU4x8301
             My.Component.TestComplete.RestoreUserParameters(userParameters)
 
             _readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-            If _readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If _readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return _readyState
             End If

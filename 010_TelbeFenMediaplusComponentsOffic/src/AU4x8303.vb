@@ -85,7 +85,7 @@ Friend Class AU4x8303
             Dim readyState As ReadyState = My.Component.PreInit.IsValidApplication(resources)
             ' An invalid application returns before CommonTasks and SaveUserParameters run, so
             ' userParameters stays Nothing.
-            If readyState.ReadyState <> ReadyState.EnuReadyState._True Then
+            If readyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return readyState
             End If
@@ -281,7 +281,7 @@ Friend Class AU4x8303
             'Indiquer qu'on passe à l'étape PreTest
             readyState = My.Component.PreTest.CommonTasks(resources)
 
-            If readyState.ReadyState <> ReadyState.EnuReadyState._True Then
+            If readyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
@@ -291,7 +291,7 @@ Friend Class AU4x8303
 
             'Vérifier que l'éditeur est bien en mode édition
             readyState = My.Component.PreTest.IsInEditMode(resources)
-            If readyState.ReadyState <> ReadyState.EnuReadyState._True Then
+            If readyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
@@ -300,35 +300,35 @@ Friend Class AU4x8303
             readyState = My.Component.PreTest.GetWorkBook(Me.resources, activeWorkBook, Me.Paths.WorkingFile(resources, resources.GetStringValue("File_DestinationName_1")), Me.Paths)
             ' activeWorkBook is still Nothing before GetWorkBook runs. Every check below
             ' receives it, so GetWorkBook must stay ahead of them.
-            If readyState.ReadyState <> ReadyState.EnuReadyState._True Then
+            If readyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
 
             'Vérifier si le classeur est visible
             readyState = My.Component.PreTest.IsWorkBookHide(resources, resources.GetStringValue("File_DestinationName_1"))
-            If readyState.ReadyState <> ReadyState.EnuReadyState._True Then
+            If readyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
 
             'Vérifier que le classeur est bien actif
             readyState = My.Component.PreTest.IsWorkBookActive(Me.resources, activeWorkBook)
-            If readyState.ReadyState <> ReadyState.EnuReadyState._True Then
+            If readyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
 
             'Vérifier si le nombre de feuilles n'a pas changé
             readyState = My.Component.PreTest.IsSheetNumberOK(Me.resources, activeWorkBook, workbookManager.SheetsCount)
-            If readyState.ReadyState <> ReadyState.EnuReadyState._True Then
+            If readyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
 
             'Vérifier si les noms de feuilles n'ont pas changé
             readyState = My.Component.PreTest.IsSheetsNameOK(Me.resources, activeWorkBook, workbookManager.SheetsNames)
-            If readyState.ReadyState <> ReadyState.EnuReadyState._True Then
+            If readyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
@@ -337,7 +337,7 @@ Friend Class AU4x8303
             readyState = My.Component.PreTest.IsEmptyCell(resources, CType(activeWorkBook.Sheets.Item(1), Microsoft.Office.Interop.Excel.Worksheet), New String() {"B4:B18"})
             ' The checks run in order and the first state that is not _True is returned as is,
             ' so the student sees only the first problem found.
-            If readyState.ReadyState <> ReadyState.EnuReadyState._True Then
+            If readyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
@@ -346,7 +346,7 @@ Friend Class AU4x8303
             ' Compares against the CommentCells recorded in InitComplete.
             readyState = My.Component.PreTest.IsCommentOK(resources, activeWorkBook, workbookManager.CommentCells)
 
-            If readyState.ReadyState <> ReadyState.EnuReadyState._True Then
+            If readyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
@@ -415,21 +415,21 @@ Friend Class AU4x8303
                 result.Message = Me.resources.GetStringValue("Html_Response_A")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
 
-                Return New ReadyState(ReadyState.EnuReadyState._True)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             If (Not HasCorrectFormat(range)) Then
                 result.Score = 0
                 result.Message = Me.resources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New ReadyState(ReadyState.EnuReadyState._True)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             If (Not IsCorrectArea(sheet)) Then
                 result.Score = 0
                 result.Message = Me.resources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New ReadyState(ReadyState.EnuReadyState._True)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             result.Score = 100
@@ -454,7 +454,7 @@ Friend Class AU4x8303
         ' This line is reached only when the suffix was not typed, every cell in B4:B18 has
         ' the format, and no probed neighbour has it.
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New ReadyState(ReadyState.EnuReadyState._True)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
     End Function
 
     ''' <summary>
@@ -476,14 +476,14 @@ Friend Class AU4x8303
             Dim readyState As ReadyState
 
             readyState = My.Component.TestComplete.CommonTasks(resources)
-            If readyState.ReadyState <> ReadyState.EnuReadyState._True Then
+            If readyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
 
                 ' Only a _False state closes the files in the working and template folders
                 ' before returning. Any other state other than _True returns with the files
                 ' left as they are.
-                If readyState.ReadyState = ReadyState.EnuReadyState._False Then
+                If readyState.ReadyState = ReadyState.EnuReadyState.Ko Then
                     Dim closeState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(resources), Me.Paths.TemplateFolder(resources), resources)
-                    If closeState.ReadyState <> ReadyState.EnuReadyState._True Then
+                    If closeState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return closeState
                     End If
@@ -495,7 +495,7 @@ Friend Class AU4x8303
 
             'Vérifier que l'éditeur est bien en mode édition
             readyState = My.Component.PreTest.IsInEditMode(resources)
-            If readyState.ReadyState <> ReadyState.EnuReadyState._True Then
+            If readyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return readyState
             End If
@@ -511,7 +511,7 @@ Friend Class AU4x8303
 
             ' A failure here returns before RestoreUserParameters and before the folder
             ' cleanup below.
-            If readyState.ReadyState <> ReadyState.EnuReadyState._True Then
+            If readyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return readyState
             End If
@@ -522,7 +522,7 @@ Friend Class AU4x8303
             'Indiquer qu'on a fini, ce qui va supp les fichiers du répertoire de travail
             readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(resources), Me.Paths.TemplateFolder(resources), resources)
 
-            If readyState.ReadyState <> ReadyState.EnuReadyState._True Then
+            If readyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return readyState
             End If

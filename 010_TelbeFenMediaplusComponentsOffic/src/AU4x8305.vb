@@ -75,7 +75,7 @@ Friend Class AU4x8305
 
             ' Any state other than Ready is returned as is, and none of the later preparation
             ' runs.
-            If ri.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ri.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return ri
             End If
@@ -234,7 +234,7 @@ Friend Class AU4x8305
             returnvalue = My.Component.PreTest.CommonTasks(Resources)
             ' Each check returns its first non-Ready state, so the order below also decides which
             ' message the learner sees.
-            If returnvalue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If returnvalue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnvalue
             End If
@@ -244,42 +244,42 @@ Friend Class AU4x8305
 
             ' vérifier qu'on est en mode édition
             returnvalue = My.Component.PreTest.IsInEditMode(Resources)
-            If returnvalue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If returnvalue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnvalue
             End If
 
             ' vérifier que le workbook existe et que le classeur traité est bien le bon
             returnvalue = My.Component.PreTest.GetWorkBook(Resources, book, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If returnvalue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If returnvalue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnvalue
             End If
 
             ' vérifier que l'onglet est bien visible
             returnvalue = My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
-            If returnvalue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If returnvalue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnvalue
             End If
 
             ' vérifier que l'onglet traité est bien actif
             returnvalue = My.Component.PreTest.IsWorkBookActive(Resources, book)
-            If returnvalue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If returnvalue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnvalue
             End If
 
             ' Vérifier que le fichier contient le bon nombre de feuilles
             returnvalue = My.Component.PreTest.IsSheetNumberOK(Resources, book, wbManager.SheetsCount)
-            If returnvalue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If returnvalue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnvalue
             End If
 
             ' Vérifier que le nom des feuilles du fichier correspond au modèle
             returnvalue = My.Component.PreTest.IsSheetsNameOK(Resources, book, wbManager.SheetsNames)
-            If returnvalue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If returnvalue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnvalue
             End If
@@ -288,7 +288,7 @@ Friend Class AU4x8305
             returnvalue = My.Component.PreTest.IsValidCell(Resources, CType(book.Sheets(1), Ex.Worksheet), New String() {"K4:K18"})
             ' Only K4:K18 on sheet 1 is passed as the allowed area. It must stay the same range
             ' that Test checks and that InitComplete records.
-            If returnvalue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If returnvalue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnvalue
             End If
@@ -296,14 +296,14 @@ Friend Class AU4x8305
             ' rechercher si la cellule a bien été modifiée
             returnvalue = My.Component.PreTest.HasModifiedCells(Resources, CType(book.Sheets(1), Ex.Worksheet), wbManager.CellsReferenceValue, My.Component.PreTest.ValueType.NUMERIC)
             ' Compared with the K4:K18 values saved in InitComplete.
-            If returnvalue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If returnvalue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnvalue
             End If
 
             ' verifier que le commentaire dans la cellule est vide
             returnvalue = My.Component.PreTest.IsCommentOK(Resources, book, wbManager.CommentCells)
-            If returnvalue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If returnvalue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnvalue
             End If
@@ -329,7 +329,7 @@ Friend Class AU4x8305
     Public Overrides Function Test(ByRef result As Interfaces.AssignedUnit.Result) As AssignedUnit.ReadyState
         Dim workbook As Ex.Workbook = Nothing
         Dim range As Ex.Range = Nothing
-        Dim commonTools As Common = New Common()
+        Dim commonTools As Tools.Common = New Tools.Common()
         Dim returnValue As AssignedUnit.ReadyState
 
         ' A new result is created before anything can fail, so the caller never gets back a Result
@@ -354,14 +354,14 @@ Friend Class AU4x8305
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_A")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             ' Verifier qu'il y a une seule mise en forme conditionnelle dans la cellule
             If HasManyFormatConditions(range) Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Verifier que c'est une mise e format basée sur une cellule
@@ -369,7 +369,7 @@ Friend Class AU4x8305
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' verifier que la condition porte sur une valeur supérieure à 130
@@ -378,7 +378,7 @@ Friend Class AU4x8305
                 ' A wrong rule type and a wrong operator or value give the same message.
                 result.Message = Resources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Verifier que la mise en forme est identique dans toutes les cellules
@@ -386,7 +386,7 @@ Friend Class AU4x8305
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_D")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Verifier que la condition est respecter
@@ -395,7 +395,7 @@ Friend Class AU4x8305
                 ' The rule kept both the font colour and the fill unchanged.
                 result.Message = Resources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             ' Verifier que la couleur de la police a été modifié
 
@@ -406,7 +406,7 @@ Friend Class AU4x8305
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_E")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_E")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Verifier que la couleur de la cellule a été modifiée
@@ -415,7 +415,7 @@ Friend Class AU4x8305
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_F")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_F")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             result.Score = 100
@@ -438,7 +438,7 @@ Friend Class AU4x8305
 
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
 
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As AssignedUnit.ReadyState
@@ -449,13 +449,13 @@ Friend Class AU4x8305
 
             ' méthodes supplémentaires communes à plusieurs UT
             Dim returnValue = My.Component.TestComplete.CommonTasks(Resources)
-            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On Retry, all open files in the exercise folders are closed before Retry is
                 ' returned. Other non-Ready states return without closing anything.
-                If returnValue.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Retry Then
+                If returnValue.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     ' on ferme tous les fichiers qui sont ouverts dans l'environnement Excel
                     Dim rirtrn As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If rirtrn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                    If rirtrn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return rirtrn
                     End If
@@ -466,7 +466,7 @@ Friend Class AU4x8305
 
             ' vérifier qu'on est en mode édition
             returnValue = My.Component.PreTest.IsInEditMode(Resources)
-            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return returnValue
             End If
@@ -478,7 +478,7 @@ Friend Class AU4x8305
             returnValue = My.Component.TestComplete.CloseOtherFiles(Resources)
             ' The user's parameters are restored only after the working file and source files have
             ' closed without error.
-            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return returnValue
             End If
@@ -488,7 +488,7 @@ Friend Class AU4x8305
 
             ' on ferme tous les fichiers qui sont ouverts dans l'environnement Excel
             returnValue = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return returnValue
             End If

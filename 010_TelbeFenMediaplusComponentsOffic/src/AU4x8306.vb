@@ -328,7 +328,7 @@ Friend Class AU4x8306
                 Msg.Message = Resources.GetStringValue("General_Message_D")
                 Msg.Buttons = MessageBoxButtons.OK
                 Msg.Icon = MessageBoxIcon.Exclamation
-                enuAUState = New G.ReadyState(G.ReadyState.EnuReadyState.KoGeneric, Msg)
+                enuAUState = New G.ReadyState(G.ReadyState.EnuReadyState.Ko, Msg)
                 If enuAUState.ReadyState <> G.ReadyState.EnuReadyState.Ok Then
                     TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                     Return enuAUState

@@ -84,7 +84,7 @@ Friend Class AU4x8307
             ' If the workstation or Office suite is not valid, this state goes back to the
             ' caller before the common tasks run. userParameters then stays unset.
             oReadyState = My.Component.PreInit.IsValidApplication(Resources)
-            If oReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.RS_Ok Then
+            If oReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return oReadyState
             End If
@@ -119,7 +119,7 @@ Friend Class AU4x8307
         Try
             ' The learner works on a copy in the working folder. Init, PreTest and Test all
             ' locate that copy through File_DestinationName_1.
-            Dim oFolderInfos As New FolderInfos() With {.SourceFolder = Paths.SourceFilePath, .DestinationFolder = Paths.WorkingFilePath(Resources)}
+            Dim oFolderInfos As New FolderInfos() With {.SourceFolder = Paths.SourceFilePath, .DestinationFolder = Paths.WorkingFolder(Resources)}
             oFileInfos = New FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
             oFolderInfos.FileInfosList.Add(oFileInfos)
 
@@ -130,7 +130,7 @@ Friend Class AU4x8307
             If oWb IsNot Nothing Then
                 My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Microsoft.Office.Interop.Excel.XlWindowState.xlMaximized
             End If
-            My.Component.Init.FinalTasks(Paths.WorkingFilePath(Resources))
+            My.Component.Init.FinalTasks(Paths.WorkingFolder(Resources))
 
         Catch oWinAppEx As WindowsApplicationException
             AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Init")
@@ -202,7 +202,7 @@ Friend Class AU4x8307
         Try
             'Active office
             oReadyState = My.Component.PreTest.CommonTasks(Resources)
-            If oReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.RS_Ok Then
+            If oReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oReadyState
             End If
@@ -212,56 +212,56 @@ Friend Class AU4x8307
 
             'Vérifier si Excel est en mode modification
             oReadyState = My.Component.PreTest.IsInEditMode(Resources)
-            If oReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.RS_Ok Then
+            If oReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oReadyState
             End If
 
             'Vérifier si le classeur existe et le récupérer sinon le créer
             oReadyState = My.Component.PreTest.GetWorkBook(Resources, oAppWb, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If oReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.RS_Ok Then
+            If oReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oReadyState
             End If
 
             'Vérifier si la fenêtre du classeur n'est pas caché
             oReadyState = My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
-            If oReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.RS_Ok Then
+            If oReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oReadyState
             End If
 
             'Vérifier si la fenetre du classeur est active
             oReadyState = My.Component.PreTest.IsWorkBookActive(Resources, oAppWb)
-            If oReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.RS_Ok Then
+            If oReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oReadyState
             End If
 
             'Verifier si le nombre de feuille dans le classeur est correcte. (Nombre de feuille avant traitement de l'utilisateur)
             oReadyState = My.Component.PreTest.IsSheetNumberOK(Resources, oAppWb, workbookManager.SheetsCount)
-            If oReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.RS_Ok Then
+            If oReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oReadyState
             End If
 
             'Verifie que le nom des feuilles dans le classeur est correcte. (Nom impossible à modifier par l'utilisateur)
             oReadyState = My.Component.PreTest.IsSheetsNameOK(Resources, oAppWb, workbookManager.SheetsNames)
-            If oReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.RS_Ok Then
+            If oReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oReadyState
             End If
 
             'Cellules pour lesquelles l'exercice bloque l'édition
             oReadyState = My.Component.PreTest.IsValidCell(Resources, CType(oAppWb.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet), New String() {"C4:C18"})
-            If oReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.RS_Ok Then
+            If oReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oReadyState
             End If
 
             'Uniquement si vous avez besoin que les commentaires restent prsent'
             oReadyState = My.Component.PreTest.IsCommentOK(Resources, oAppWb, workbookManager.CommentCells)
-            If oReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.RS_Ok Then
+            If oReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oReadyState
             End If
@@ -316,7 +316,7 @@ Friend Class AU4x8307
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_SRF")
                 AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.RS_Ok)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'Vérifie que la plage Nom réfère la bonne plage dans le bon classeur
@@ -330,7 +330,7 @@ Friend Class AU4x8307
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.RS_Ok)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             oAppRange = oAppWs.Range("C19")
@@ -344,7 +344,7 @@ Friend Class AU4x8307
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_C")
                 AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.RS_Ok)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'Vérifie que la formule contient un nom de plage qu'importe la position ainsi que la fonction
@@ -352,7 +352,7 @@ Friend Class AU4x8307
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_D")
                 AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.RS_Ok)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'récupération du nom de la fonction en fonction du language utilisé
@@ -363,7 +363,7 @@ Friend Class AU4x8307
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_E")
                 AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_E")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.RS_Ok)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'Vérifie que la fonction contien une plage individuelle
@@ -376,7 +376,7 @@ Friend Class AU4x8307
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_F")
                 AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_F")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.RS_Ok)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'S'il y a erreur dans la formule ou si la formule ne correspond pas exactement à l'un de ceux ci
@@ -389,7 +389,7 @@ Friend Class AU4x8307
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_G")
                 AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_G")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.RS_Ok)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
 
@@ -417,7 +417,7 @@ Friend Class AU4x8307
             oAppRange = Nothing
         End Try
         AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.RS_Ok)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As Client.Plugin.Base.AssignedUnit.ReadyState
@@ -431,14 +431,14 @@ Friend Class AU4x8307
             '*La fenêtre cible TargetFormTasks
             'Ces 3 fonctions d'aides sont là pour verifier que tout a été soigneusement fermé avant de relancer le test complete
             oReadyState = My.Component.TestComplete.CommonTasks(Resources)
-            If oReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.RS_Ok Then
+            If oReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' When the state is RS_BeforeTestComplete, files in the working and template
                 ' folders are closed first. If that closing fails, its own state is returned
                 ' instead of the original one.
-                If oReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.RS_BeforeTestComplete Then
-                    Dim oReturn As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFilePath(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If oReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.RS_Ok Then
+                If oReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                    Dim oReturn As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
+                    If oReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return oReturn
                     End If
@@ -450,7 +450,7 @@ Friend Class AU4x8307
 
             'Vérifier si Excel est en mode modification
             oReadyState = My.Component.PreTest.IsInEditMode(Resources)
-            If oReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.RS_Ok Then
+            If oReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return oReadyState
             End If
@@ -460,7 +460,7 @@ Friend Class AU4x8307
 
             'On ferme tous les classeurs ouvert
             oReadyState = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If oReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.RS_Ok Then
+            If oReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return oReadyState
             End If
@@ -469,8 +469,8 @@ Friend Class AU4x8307
             My.Component.TestComplete.RestoreUserParameters(userParameters)
 
             'On ferme tous les fichiers, ouvert sous excel et placés sous les répertoires TNT, Response et Sources
-            oReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFilePath(Resources), Paths.TemplateFolder(Resources), Resources)
-            If oReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.RS_Ok Then
+            oReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
+            If oReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return oReadyState
             End If

@@ -72,7 +72,7 @@ Friend Class AU4x8308
         Try
             Dim rsResult As Client.Plugin.Base.AssignedUnit.ReadyState
             rsResult = My.Component.PreInit.IsValidApplication(Me.Resources)
-            If Not rsResult.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not rsResult.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return rsResult
             End If
@@ -203,7 +203,7 @@ Friend Class AU4x8308
         Try
             Dim rsResult As Client.Plugin.Base.AssignedUnit.ReadyState
             rsResult = My.Component.PreTest.CommonTasks(Me.Resources)
-            If Not rsResult.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not rsResult.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rsResult
             End If
@@ -211,43 +211,43 @@ Friend Class AU4x8308
             My.Component.ApplicationManager.Activate()
 
             rsResult = My.Component.PreTest.IsInEditMode(Me.Resources())
-            If Not rsResult.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not rsResult.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rsResult
             End If
 
             rsResult = My.Component.PreTest.GetWorkBook(Me.Resources, wb, Me.Paths.WorkingFile(Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Me.Paths)
-            If Not (rsResult.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If Not (rsResult.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rsResult
             End If
 
             rsResult = My.Component.PreTest.IsWorkBookHide(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1"))
-            If Not (rsResult.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If Not (rsResult.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rsResult
             End If
 
             rsResult = My.Component.PreTest.IsWorkBookActive(Me.Resources, wb)
-            If Not (rsResult.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If Not (rsResult.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rsResult
             End If
 
             rsResult = My.Component.PreTest.IsSheetNumberOK(Me.Resources, wb, workbookManager.SheetsCount)
-            If Not (rsResult.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If Not (rsResult.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rsResult
             End If
 
             rsResult = My.Component.PreTest.IsSheetsNameOK(Me.Resources, wb, workbookManager.SheetsNames)
-            If Not (rsResult.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If Not (rsResult.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rsResult
             End If
 
             rsResult = My.Component.PreTest.IsCommentOK(Me.Resources, wb, workbookManager.CommentCells)
-            If Not (rsResult.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If Not (rsResult.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rsResult
             End If
@@ -289,7 +289,7 @@ Friend Class AU4x8308
                 result.Message = Resources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
 
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             validation = rgFirstRange.Validation
@@ -300,7 +300,7 @@ Friend Class AU4x8308
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
 
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'validation du contenu de la liste 
@@ -309,7 +309,7 @@ Friend Class AU4x8308
                 result.Message = Resources.GetStringValue("Html_Response_D")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
 
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'validation aucun message d'erreur en cas de saisi = liste
@@ -318,7 +318,7 @@ Friend Class AU4x8308
                 result.Message = Resources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
 
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'validation que le message d'erreur est afficher en cas de saisi = liste
@@ -327,7 +327,7 @@ Friend Class AU4x8308
                 result.Message = Resources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
 
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             Dim arrCelsCriteria As String() = New String() {"L4", "M3", "M19", "N4"}
@@ -338,7 +338,7 @@ Friend Class AU4x8308
                     result.Message = Resources.GetStringValue("Html_Response_E")
                     TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_E")
 
-                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
             Next
 
@@ -361,7 +361,7 @@ Friend Class AU4x8308
             validation = Nothing
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 #End Region
 #Region "TestComplete"
@@ -374,12 +374,12 @@ Friend Class AU4x8308
         Try
             'vérifie que toutes les conditions nécessaires soient remplies pour terminer l'exercice correctement
             rsResult = My.Component.TestComplete.CommonTasks(Me.Resources)
-            If Not rsResult.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not rsResult.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 'ferme tous les fichiers des dossiers de travail
-                If rsResult.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.KO Then
-                    rsResult = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.JalralorWorkFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-                    If Not (rsResult.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+                If rsResult.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                    rsResult = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+                    If Not (rsResult.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return rsResult
                     End If
@@ -390,7 +390,7 @@ Friend Class AU4x8308
             End If
 
             rsResult = My.Component.PreTest.IsInEditMode(Me.Resources())
-            If Not (rsResult.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If Not (rsResult.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return rsResult
             End If
@@ -398,7 +398,7 @@ Friend Class AU4x8308
             My.Component.TestComplete.CloseWorkingFile(Me.Resources, 1, True)
 
             rsResult = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If Not (rsResult.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If Not (rsResult.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return rsResult
             End If
@@ -406,8 +406,8 @@ Friend Class AU4x8308
             'rétablit les paramètres modifiés et ferme tous les fichiers des dossiers de travail
             My.Component.TestComplete.RestoreUserParameters(Me.userParameters)
 
-            rsResult = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.JalralorWorkFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-            If Not (rsResult.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            rsResult = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+            If Not (rsResult.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return rsResult
             End If

@@ -69,7 +69,7 @@ Friend Class AU4x8309
 
             ' == 1.1. CHECK IF APPLICATION IS VALID =====================================================================================================================================================
             Dim returnState As AssignedUnit.ReadyState = My.Component.PreInit.IsValidApplication(Resources)
-            If Not returnState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.True Then
+            If Not returnState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return returnState
             End If
@@ -225,7 +225,7 @@ Friend Class AU4x8309
 
             ' == 1.1. CHECK IF COMMON TASKS RETURN TRUE ==================================================================================================================================================
             Dim returnState As AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks(Resources)
-            If Not returnState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.True Then
+            If Not returnState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnState
             End If
@@ -235,49 +235,49 @@ Friend Class AU4x8309
 
             ' == 1.3. CHECK IF PUPIL'S APPLICATION IS IN EDIT MODE =======================================================================================================================================
             returnState = My.Component.PreTest.IsInEditMode(Resources)
-            If Not returnState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.True Then
+            If Not returnState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnState
             End If
 
             ' == 2. GET WORKBOOK =========================================================================================================================================================================
             returnState = My.Component.PreTest.GetWorkBook(Resources, oWS, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If Not returnState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.True Then
+            If Not returnState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnState
             End If
 
             ' == 3. ASSIGNEDUNIT VISIBLE =================================================================================================================================================================
             returnState = My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
-            If Not returnState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.True Then
+            If Not returnState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnState
             End If
 
             ' == 4. ASSIGNEDUNIT ACTIVE ==================================================================================================================================================================
             returnState = My.Component.PreTest.IsWorkBookActive(Resources, oWS)
-            If Not returnState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.True Then
+            If Not returnState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnState
             End If
 
             ' == 5. SHEET NUMBER =========================================================================================================================================================================
             returnState = My.Component.PreTest.IsSheetNumberOK(Resources, oWS, workbookManager.SheetsCount)
-            If Not returnState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.True Then
+            If Not returnState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnState
             End If
 
             ' == 6. SHEETS NAME ==========================================================================================================================================================================
             returnState = My.Component.PreTest.IsSheetsNameOK(Resources, oWS, workbookManager.SheetsNames)
-            If Not returnState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.True Then
+            If Not returnState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnState
             End If
 
             ' == 11. COMMENTS IN CELL ====================================================================================================================================================================
             returnState = My.Component.PreTest.IsCommentOK(Resources, oWS, workbookManager.CommentCells)
-            If Not returnState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.True Then
+            If Not returnState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnState
             End If
@@ -330,49 +330,49 @@ Friend Class AU4x8309
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.True)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             ' == 2. MUST HAVE FREEZE PANES OR A SPLIT ==
             If Not window.FreezePanes AndAlso Not window.Split Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.True)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             ' == 3. MUST NOT HAVE ROW FREEZE PANES OF ANY KIND ==
             If window.FreezePanes AndAlso Not window.SplitRow = 0 Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.True)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             ' == 4. CONTROLS THERE ARE NO HIDDEN COLUMNS AMONG THE FIRST 11 COLUMNS ==
             If HasHiddenColumn(worksheet) Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_A")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.True)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             ' == 5. MUST HAVE A COMPLETE LEFT COLUMN VISIBLE ==
             If window.FreezePanes And window.SplitColumn = 1 Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_D")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.True)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             ' == 6. COULD NOT HAVE MORE THAN 2 COLUMNS FROZEN ==
             If window.FreezePanes And window.SplitColumn > 2 Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_E")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_E")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.True)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             ' == 7. CONTROLS VISIBILITY OF THE DATA THAT WAS HIDDEN ==
             If Not window.ScrollColumn = 11 Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_F")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_F")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.True)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             ' == 8. SUCCESSFUL ACHIEVMEMENT ==
             result.Score = 100
@@ -392,7 +392,7 @@ Friend Class AU4x8309
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.True)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -404,12 +404,12 @@ Friend Class AU4x8309
 
             ' == 2. CHECK IS NOT EXCEPTED MODAL AND IS SOLVABLE MODAL ===================================================================================================================================
             Dim returnState As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Resources)
-            If Not returnState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.True Then
+            If Not returnState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' When CommonTasks reports Exception, files in the working folders are closed
                 ' before returning; if that close fails, its state replaces the original one.
-                If returnState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Exception Then
+                If returnState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim returnCloseAllFilesInJalralorFolders As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If Not returnCloseAllFilesInJalralorFolders.ReadyState = AssignedUnit.ReadyState.EnuReadyState.True Then
+                    If Not returnCloseAllFilesInJalralorFolders.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return returnCloseAllFilesInJalralorFolders
                     End If
@@ -422,7 +422,7 @@ Friend Class AU4x8309
             ' == 2.2. Check if pupil's application is in edit mode ==
             returnState = My.Component.PreTest.IsInEditMode(Resources)
             ' Files are closed only after this check passes.
-            If Not returnState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.True Then
+            If Not returnState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return returnState
             End If
@@ -434,7 +434,7 @@ Friend Class AU4x8309
             returnState = My.Component.TestComplete.CloseOtherFiles(Resources)
             ' User parameters saved in PreInit are restored only after the working file and
             ' the other files closed; if CloseOtherFiles fails they are not restored.
-            If Not returnState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.True Then
+            If Not returnState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return returnState
             End If
@@ -444,7 +444,7 @@ Friend Class AU4x8309
 
             ' == 4.2. Close all files in the working folders ==
             returnState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-            If Not returnState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.True Then
+            If Not returnState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return returnState
             End If

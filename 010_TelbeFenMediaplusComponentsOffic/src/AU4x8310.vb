@@ -60,7 +60,7 @@ Friend Class AU4x8310
             Dim enuReady As AU.ReadyState = ExcelAU.PreInit.IsValidApplication(Me.Resources)
 
 
-            If enuReady.ReadyState <> AU.ReadyState.EnuReadyState.ReadyToContinue Then
+            If enuReady.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return enuReady
             End If
@@ -74,7 +74,7 @@ Friend Class AU4x8310
             ' so a missing printer stops the step here.
             enuReady = ExcelAU.ApplicationManager.IsPrinterExist(Me.Resources)
 
-            If enuReady.ReadyState <> AU.ReadyState.EnuReadyState.ReadyToContinue Then
+            If enuReady.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return enuReady
             End If
@@ -201,7 +201,7 @@ Friend Class AU4x8310
             ' Checks run in a fixed order and the first non-ready state is returned, so the
             ' learner sees one problem at a time.
             enuReady = ExcelAU.PreTest.CommonTasks(Me.Resources)
-            If enuReady.ReadyState <> AU.ReadyState.EnuReadyState.ReadyToContinue Then
+            If enuReady.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return enuReady
             End If
@@ -211,13 +211,13 @@ Friend Class AU4x8310
             ' Excel does not accept automation while a cell is being edited, so this check
             ' comes before any workbook access.
             enuReady = ExcelAU.PreTest.IsInEditMode(Me.Resources)
-            If enuReady.ReadyState <> AU.ReadyState.EnuReadyState.ReadyToContinue Then
+            If enuReady.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return enuReady
             End If
 
             enuReady = ExcelAU.ApplicationManager.IsPrinterExist(Me.Resources)
-            If enuReady.ReadyState <> AU.ReadyState.EnuReadyState.ReadyToContinue Then
+            If enuReady.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return enuReady
             End If
@@ -225,38 +225,38 @@ Friend Class AU4x8310
             ' GetWorkBook fills workBook by reference; every later check in this method
             ' depends on it.
             enuReady = ExcelAU.PreTest.GetWorkBook(Me.Resources, workBook, Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Me.Paths)
-            If enuReady.ReadyState <> AU.ReadyState.EnuReadyState.ReadyToContinue Then
+            If enuReady.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return enuReady
             End If
 
             enuReady = ExcelAU.PreTest.IsWorkBookHide(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1"))
-            If enuReady.ReadyState <> AU.ReadyState.EnuReadyState.ReadyToContinue Then
+            If enuReady.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return enuReady
             End If
 
             enuReady = ExcelAU.PreTest.IsWorkBookActive(Me.Resources, workBook)
-            If enuReady.ReadyState <> AU.ReadyState.EnuReadyState.ReadyToContinue Then
+            If enuReady.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return enuReady
             End If
 
             ' Compared with the count recorded in InitComplete.
             enuReady = ExcelAU.PreTest.IsSheetNumberOK(Me.Resources, workBook, Me.workbookManager.SheetsCount)
-            If enuReady.ReadyState <> AU.ReadyState.EnuReadyState.ReadyToContinue Then
+            If enuReady.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return enuReady
             End If
 
             enuReady = ExcelAU.PreTest.IsSheetsNameOK(Me.Resources, workBook, Me.workbookManager.SheetsNames)
-            If enuReady.ReadyState <> AU.ReadyState.EnuReadyState.ReadyToContinue Then
+            If enuReady.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return enuReady
             End If
 
             enuReady = ExcelAU.PreTest.IsCommentOK(Me.Resources, workBook, Me.workbookManager.CommentCells)
-            If enuReady.ReadyState <> AU.ReadyState.EnuReadyState.ReadyToContinue Then
+            If enuReady.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return enuReady
             End If
@@ -302,22 +302,22 @@ Friend Class AU4x8310
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_SRF")
-                Return New AU.ReadyState(AU.ReadyState.EnuReadyState.ReadyToContinue)
+                Return New AU.ReadyState(AU.ReadyState.EnuReadyState.Ok)
             ElseIf worksheet.PageSetup.PrintTitleColumns <> "$A:$B" Then
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_B")
-                Return New AU.ReadyState(AU.ReadyState.EnuReadyState.ReadyToContinue)
+                Return New AU.ReadyState(AU.ReadyState.EnuReadyState.Ok)
             ElseIf worksheet.PageSetup.PrintTitleRows <> String.Empty Then
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_C")
-                Return New AU.ReadyState(AU.ReadyState.EnuReadyState.ReadyToContinue)
+                Return New AU.ReadyState(AU.ReadyState.EnuReadyState.Ok)
             ElseIf worksheet.PageSetup.PrintArea <> String.Empty Then
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_D")
                 TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_D")
-                Return New AU.ReadyState(AU.ReadyState.EnuReadyState.ReadyToContinue)
+                Return New AU.ReadyState(AU.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Full score only when all four conditions above hold.
@@ -338,7 +338,7 @@ Friend Class AU4x8310
             If Not worksheet Is Nothing Then worksheet = Nothing
         End Try
         TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Ok")
-        Return New AU.ReadyState(AU.ReadyState.EnuReadyState.ReadyToContinue)
+        Return New AU.ReadyState(AU.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As AU.ReadyState
@@ -350,10 +350,10 @@ Friend Class AU4x8310
             ' before returning; if that closing fails, its state is returned instead of the
             ' critical one.
             enuReady = ExcelAU.TestComplete.CommonTasks(Me.Resources)
-            If enuReady.ReadyState <> AU.ReadyState.EnuReadyState.ReadyToContinue Then
-                If enuReady.ReadyState = AU.ReadyState.EnuReadyState.CriticalError Then
+            If enuReady.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then
+                If enuReady.ReadyState = AU.ReadyState.EnuReadyState.Ko Then
                     Dim closeReady As AU.ReadyState = ExcelAU.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-                    If closeReady.ReadyState <> AU.ReadyState.EnuReadyState.ReadyToContinue Then
+                    If closeReady.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                         Return closeReady
                     End If
@@ -365,7 +365,7 @@ Friend Class AU4x8310
             ' Files cannot be closed while a cell is being edited, so this check comes before
             ' closing them.
             enuReady = ExcelAU.PreTest.IsInEditMode(Me.Resources)
-            If enuReady.ReadyState <> AU.ReadyState.EnuReadyState.ReadyToContinue Then
+            If enuReady.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return enuReady
             End If
@@ -375,7 +375,7 @@ Friend Class AU4x8310
             ExcelAU.TestComplete.CloseWorkingFile(Me.Resources, 1, True)
 
             enuReady = ExcelAU.TestComplete.CloseOtherFiles(Me.Resources)
-            If enuReady.ReadyState <> AU.ReadyState.EnuReadyState.ReadyToContinue Then
+            If enuReady.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return enuReady
             End If
@@ -386,7 +386,7 @@ Friend Class AU4x8310
             ' Final sweep over the working and template folders after the user's settings are
             ' back in place.
             enuReady = ExcelAU.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-            If enuReady.ReadyState <> AU.ReadyState.EnuReadyState.ReadyToContinue Then
+            If enuReady.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return enuReady
             End If

@@ -61,7 +61,7 @@ Friend Class AU4x8311
             'preInit dll and application (exit if error).
             currentState = My.Component.PreInit.IsValidApplication(Resources)
             ' Returning here skips the common tasks and leaves savedUserParameters unset.
-            If Not (currentState.ReadyState = EnuReadyState.True) Then
+            If Not (currentState.ReadyState = EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return currentState
             End If
@@ -196,7 +196,7 @@ Friend Class AU4x8311
         Try
             'Test OS.
             currentState = My.Component.PreTest.CommonTasks(Resources)
-            If Not currentState.ReadyState = EnuReadyState.True Then
+            If Not currentState.ReadyState = EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return currentState
             End If
@@ -207,56 +207,56 @@ Friend Class AU4x8311
 
             'test du mode Edit de l'application à l'appui du bouton "Enregistrer et tester" (exit si erreur)
             currentState = My.Component.PreTest.IsInEditMode(Resources)
-            If Not currentState.ReadyState = EnuReadyState.True Then
+            If Not currentState.ReadyState = EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return currentState
             End If
 
             'Existence du workbook.
             currentState = My.Component.PreTest.GetWorkBook(Resources, activeWorkBook, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If Not currentState.ReadyState = EnuReadyState.True Then
+            If Not currentState.ReadyState = EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return currentState
             End If
 
             'Vérification que le workbook n'est pas caché.
             currentState = My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
-            If Not currentState.ReadyState = EnuReadyState.True Then
+            If Not currentState.ReadyState = EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return currentState
             End If
 
             'Vérification que le workbook est actif. (exit if error)
             currentState = My.Component.PreTest.IsWorkBookActive(Resources, activeWorkBook)
-            If Not currentState.ReadyState = EnuReadyState.True Then
+            If Not currentState.ReadyState = EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return currentState
             End If
 
             'Vérification du nombre de sheets
             currentState = My.Component.PreTest.IsSheetNumberOK(Resources, activeWorkBook, currentWorkbookManager.SheetsCount)
-            If Not currentState.ReadyState = EnuReadyState.True Then
+            If Not currentState.ReadyState = EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return currentState
             End If
 
             'Vérification des noms de sheets
             currentState = My.Component.PreTest.IsSheetsNameOK(Resources, activeWorkBook, currentWorkbookManager.SheetsNames)
-            If Not currentState.ReadyState = EnuReadyState.True Then
+            If Not currentState.ReadyState = EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return currentState
             End If
 
             'Testing valid cells
             currentState = My.Component.PreTest.IsValidCell(Resources, CType(activeWorkBook.Sheets(1), ExcelInterop.Worksheet), New String() {"A20:A21"})
-            If Not currentState.ReadyState = EnuReadyState.True Then
+            If Not currentState.ReadyState = EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return currentState
             End If
 
             'Test les cellules commentées. (exit if error).
             currentState = My.Component.PreTest.IsCommentOK(Resources, activeWorkBook, currentWorkbookManager.CommentCells)
-            If Not currentState.ReadyState = EnuReadyState.True Then
+            If Not currentState.ReadyState = EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return currentState
             End If
@@ -301,7 +301,7 @@ Friend Class AU4x8311
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New UnitReadyState(EnuReadyState.True)
+                Return New UnitReadyState(EnuReadyState.Ok)
             End If
 
             ' Both row 20 and row 21 must be hidden. Hiding only one of them fails here.
@@ -309,14 +309,14 @@ Friend Class AU4x8311
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New UnitReadyState(EnuReadyState.True)
+                Return New UnitReadyState(EnuReadyState.Ok)
             End If
 
             If HasGroupRow(oSheet) Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New UnitReadyState(EnuReadyState.True)
+                Return New UnitReadyState(EnuReadyState.Ok)
             End If
 
             ' Grouping has already been ruled out at this point, so this step only decides whether
@@ -325,7 +325,7 @@ Friend Class AU4x8311
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_D")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
-                Return New UnitReadyState(EnuReadyState.True)
+                Return New UnitReadyState(EnuReadyState.Ok)
             End If
 
             ' The score is only ever 0 or 100. It reaches 100 only after all four checks pass.
@@ -346,7 +346,7 @@ Friend Class AU4x8311
             ActiveRange = Nothing
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New UnitReadyState(EnuReadyState.True)
+        Return New UnitReadyState(EnuReadyState.Ok)
     End Function
 #End Region
 
@@ -360,16 +360,16 @@ Friend Class AU4x8311
             Dim currentState As UnitReadyState
             'Common TestComplete tasks
             currentState = My.Component.TestComplete.CommonTasks(Resources)
-            If Not (currentState.ReadyState = EnuReadyState.True) Then
+            If Not (currentState.ReadyState = EnuReadyState.Ok) Then
                 ' Open files are closed only when the common tasks report False. Any other
                 ' non-True state is returned with the files left as they are.
-                If (currentState.ReadyState = EnuReadyState.False) Then
+                If (currentState.ReadyState = EnuReadyState.Ko) Then
                     Dim readyStateCloseFile As UnitReadyState
                     'close files in JalralorPath if it's a no save close.
                     readyStateCloseFile = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     ' A failure while closing files replaces the original state as the value
                     ' returned.
-                    If Not (readyStateCloseFile.ReadyState = EnuReadyState.True) Then
+                    If Not (readyStateCloseFile.ReadyState = EnuReadyState.Ok) Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return readyStateCloseFile
                     End If
@@ -380,7 +380,7 @@ Friend Class AU4x8311
 
             'test du mode Edit de l'application à l'appui du bouton "Enregistrer et tester" (exit si erreur)
             currentState = My.Component.PreTest.IsInEditMode(Resources)
-            If Not currentState.ReadyState = EnuReadyState.True Then
+            If Not currentState.ReadyState = EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return currentState
             End If
@@ -391,7 +391,7 @@ Friend Class AU4x8311
             'close others Excel files if it is open
             currentState = My.Component.TestComplete.CloseOtherFiles(Resources)
             ' Returning here skips RestoreUserParameters and the folder cleanup below.
-            If Not currentState.ReadyState = EnuReadyState.True Then
+            If Not currentState.ReadyState = EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return currentState
             End If
@@ -401,7 +401,7 @@ Friend Class AU4x8311
 
             'close all Jalralor Folders
             currentState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-            If Not currentState.ReadyState = EnuReadyState.True Then
+            If Not currentState.ReadyState = EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return currentState
             End If

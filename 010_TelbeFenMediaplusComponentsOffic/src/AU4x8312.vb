@@ -70,7 +70,7 @@ Friend Class AU4x8312
     TraceHelp.DebutTrace(Me.GetType.ToString, "PreInit")
     Try
       State = My.Component.PreInit.IsValidApplication(Resources)
-      If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
         Return State
       End If
@@ -208,7 +208,7 @@ Friend Class AU4x8312
     Try
       State = My.Component.PreTest.CommonTasks(Resources)
 
-      If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return State
       End If
@@ -216,7 +216,7 @@ Friend Class AU4x8312
       My.Component.ApplicationManager.Activate()
 
       State = My.Component.PreTest.IsInEditMode(Resources)
-      If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return State
       End If
@@ -224,37 +224,37 @@ Friend Class AU4x8312
       ' Each check returns as soon as it is not Ready, so only the first failing condition is
       ' reported.
       State = My.Component.PreTest.GetWorkBook(Resources, oWorkBook, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-      If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return State
       End If
 
       State = My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
-      If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return State
       End If
 
       State = My.Component.PreTest.IsWorkBookActive(Resources, oWorkBook)
-      If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return State
       End If
 
       State = My.Component.PreTest.IsSheetNumberOK(Resources, oWorkBook, workbookManager.SheetsCount)
-      If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return State
       End If
 
       State = My.Component.PreTest.IsSheetsNameOK(Resources, oWorkBook, workbookManager.SheetsNames)
-      If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return State
       End If
 
       State = My.Component.PreTest.IsCommentOK(Resources, oWorkBook, workbookManager.CommentCells)
-      If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return State
       End If
@@ -297,7 +297,7 @@ Friend Class AU4x8312
         result.Score = 0
         result.Message = Resources.GetStringValue("Html_Response_SRF")
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
       End If
 
       ' HPageBreaks counts every horizontal break, automatic or manual, so any of them fails the
@@ -307,7 +307,7 @@ Friend Class AU4x8312
         result.Score = 0
         result.Message = Resources.GetStringValue("Html_Response_C")
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
       End If
 
       ' The checks that follow decide which message is shown: none gives A, more than one gives D,
@@ -318,14 +318,14 @@ Friend Class AU4x8312
         result.Score = 0
         result.Message = Resources.GetStringValue("Html_Response_A")
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
       End If
 
       If CountVPageBreaksManual > 1 Then
         result.Score = 0
         result.Message = Resources.GetStringValue("Html_Response_D")
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
       End If
 
       ' Column 13 is M. Its PageBreak reads manual only when a manual break sits on its left edge,
@@ -334,7 +334,7 @@ Friend Class AU4x8312
         result.Score = 0
         result.Message = Resources.GetStringValue("Html_Response_B")
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
       End If
 
       result.Score = 100
@@ -355,7 +355,7 @@ Friend Class AU4x8312
     End Try
 
     TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
   End Function
 #End Region
 
@@ -365,12 +365,12 @@ Friend Class AU4x8312
     Try
       Dim State As AssignedUnit.ReadyState
       State = My.Component.TestComplete.CommonTasks(Resources)
-      If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
         ' On NotReady, files in the working folders are still closed. The original State is
         ' returned unless that closing fails.
-        If State.ReadyState = AssignedUnit.ReadyState.EnuReadyState.NotReady Then
+        If State.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
           Dim State2 As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-          If State2.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+          If State2.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Return State2
           End If
@@ -380,7 +380,7 @@ Friend Class AU4x8312
       End If
 
       State = My.Component.PreTest.IsInEditMode(Resources)
-      If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return State
       End If
@@ -390,7 +390,7 @@ Friend Class AU4x8312
       My.Component.TestComplete.CloseWorkingFile(Resources, 1, True)
 
       State = My.Component.TestComplete.CloseOtherFiles(Resources)
-      If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return State
       End If
@@ -398,7 +398,7 @@ Friend Class AU4x8312
       My.Component.TestComplete.RestoreUserParameters(userParameters)
 
       State = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-      If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return State
       End If

@@ -83,7 +83,7 @@ Friend Class AU4x8314
             ' closed.
             userParameters = My.Component.PreInit.SaveUserParameters()
 
-        Catch pobjException As Exceptions.WindowsApplicationException
+        Catch pobjException As Common.Exceptions.WindowsApplicationException
             ' A WindowsApplicationException already carries its error number, so it is
             ' rethrown unchanged.
             TraceHelp.FinTrace([GetType].ToString, "PreInit")
@@ -91,7 +91,7 @@ Friend Class AU4x8314
         Catch ex As Exception
             ' Any other exception is wrapped with this class's PreInit number so that the
             ' failing phase can be identified.
-            Dim pobjExept As New Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " + [GetType].ToString, ex)
+            Dim pobjExept As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " + [GetType].ToString, ex)
             pobjExept.ErrorNumber = enuExceptionNumber.AU4x8314_PreInit_Error
             Trace.TraceError("Error : " + pobjExept.ToString)
             TraceHelp.FinTrace([GetType].ToString, "PreInit")
@@ -112,38 +112,38 @@ Friend Class AU4x8314
     Public Overrides Function Init() As ReadyState
         TraceHelp.DebutTrace([GetType].ToString, "Init")
 
-        Dim fileInfos As Component.FileInfos
+        Dim fileInfos As Client.Plugin.Base.Component.FileInfos
         Try
 
-            Dim folderInfos As Component.FolderInfos = _
-                New Component.FolderInfos() With _
+            Dim folderInfos As Client.Plugin.Base.Component.FolderInfos = _
+                New Client.Plugin.Base.Component.FolderInfos() With _
                 {.SourceFolder = Paths.SourceFilePath, _
                 .DestinationFolder = Paths(Resources)}
 
-            fileInfos = New Component.FileInfos( _
+            fileInfos = New Client.Plugin.Base.Component.FileInfos( _
                Resources.GetStringValue("File_SourceName_1"), _
                Resources.GetStringValue("File_DestinationName_1"))
             folderInfos.FileInfosList.Add(fileInfos)
 
             ' The source file is copied into the working folder, and only that copy is opened,
             ' so the source stays unchanged.
-            Component.FileSystem.FileCopy(folderInfos)
+            Client.Plugin.Base.Component.FileSystem.FileCopy(folderInfos)
 
-            Dim workBook As Excel.Workbook = My.Component.ApplicationManager.Application.Workbooks.Open(Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")))
+            Dim workBook As Microsoft.Office.Interop.Excel.Workbook = My.Component.ApplicationManager.Application.Workbooks.Open(Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")))
 
             workBook.Activate()
             If workBook IsNot Nothing Then
                 ' Maximises the window so that the workbook fills the screen for the learner.
-                My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Excel.XlWindowState.xlMaximized
+                My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Microsoft.Office.Interop.Excel.XlWindowState.xlMaximized
             End If
 
             My.Component.Init.FinalTasks(Paths(Resources))
 
-        Catch pobjException As Exceptions.WindowsApplicationException
+        Catch pobjException As Common.Exceptions.WindowsApplicationException
             TraceHelp.FinTrace([GetType].ToString, "Init")
             Throw
         Catch ex As Exception
-            Dim pobjExept As New Exceptions.WindowsApplicationException(
+            Dim pobjExept As New Common.Exceptions.WindowsApplicationException(
                 "Une erreur est survenue durant la phase d'initialisation de la classe : " + [GetType].ToString, ex)
             pobjExept.ErrorNumber = enuExceptionNumber.AU4x8314_Init_Error
             Trace.TraceError("Error : " + pobjExept.ToString)
@@ -164,7 +164,7 @@ Friend Class AU4x8314
 #Region "InitComplete"
 
     Public Overrides Function InitComplete() As ReadyState
-        Dim workBook As Excel.Workbook = Nothing
+        Dim workBook As Microsoft.Office.Interop.Excel.Workbook = Nothing
         TraceHelp.DebutTrace([GetType].ToString, "InitComplete")
         Try
 
@@ -177,7 +177,7 @@ Friend Class AU4x8314
             workbookManager.ActiveCells.Add(New KeyValuePair(Of Integer, String)(1, "A1"))
             My.Component.InitComplete.ActiveCell(Resources, workBook, workbookManager.ActiveCells)
 
-            Dim workSheet As Excel.Worksheet = CType(workBook.Sheets(1), Excel.Worksheet)
+            Dim workSheet As Microsoft.Office.Interop.Excel.Worksheet = CType(workBook.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet)
             ' Print title columns A:B are set on the first sheet before the workbook is saved
             ' for the learner.
             workSheet.PageSetup.PrintTitleColumns = "$A:$B"
@@ -186,18 +186,18 @@ Friend Class AU4x8314
             ' sheets were added, removed or renamed. Test also reads the first name from here.
             workbookManager.SheetsCount = workBook.Sheets.Count
             For i As Integer = 1 To workBook.Sheets.Count
-                workbookManager.SheetsNames.Add(CType(workBook.Sheets(i), Excel.Worksheet).Name)
+                workbookManager.SheetsNames.Add(CType(workBook.Sheets(i), Microsoft.Office.Interop.Excel.Worksheet).Name)
             Next
 
             ' Saves so that the prepared comment, active cell and print titles are in the
             ' working file on disk.
             workBook.Save()
 
-        Catch pobjException As Exceptions.WindowsApplicationException
+        Catch pobjException As Common.Exceptions.WindowsApplicationException
             TraceHelp.FinTrace([GetType].ToString, "InitComplete")
             Throw
         Catch ex As Exception
-            Dim pobjExept As New Exceptions.WindowsApplicationException(
+            Dim pobjExept As New Common.Exceptions.WindowsApplicationException(
                 "Une erreur est survenue durant la phase d'initialisation de la classe : " + [GetType].ToString, ex)
             pobjExept.ErrorNumber = enuExceptionNumber.AU4x8314_InitComplete_Error
             Trace.TraceError("Error : " + pobjExept.ToString)
@@ -220,7 +220,7 @@ Friend Class AU4x8314
     Public Overrides Function PreTest() As ReadyState
         Dim preTestResult As ReadyState
 
-        Dim workBook As Excel.Workbook = Nothing
+        Dim workBook As Microsoft.Office.Interop.Excel.Workbook = Nothing
         TraceHelp.DebutTrace([GetType].ToString, "PreTest")
         Try
 
@@ -281,11 +281,11 @@ Friend Class AU4x8314
                 Return preTestResult
             End If
 
-        Catch pobjException As Exceptions.WindowsApplicationException
+        Catch pobjException As Common.Exceptions.WindowsApplicationException
             TraceHelp.FinTrace([GetType].ToString, "PreTest")
             Throw
         Catch ex As Exception
-            Dim pobjExept As New Exceptions.WindowsApplicationException(
+            Dim pobjExept As New Common.Exceptions.WindowsApplicationException(
                 "Une erreur est survenue durant la phase de pré-test de la classe : " + [GetType].ToString, ex)
             pobjExept.ErrorNumber = enuExceptionNumber.AU4x8314_PreTest_Error
             Trace.TraceError("Error : " + pobjExept.ToString)
@@ -306,8 +306,8 @@ Friend Class AU4x8314
 #Region "Test"
 
     Public Overrides Function Test(ByRef result As Result) As ReadyState
-        Dim workBook As Excel.Workbook = Nothing
-        Dim workSheet As Excel.Worksheet = Nothing
+        Dim workBook As Microsoft.Office.Interop.Excel.Workbook = Nothing
+        Dim workSheet As Microsoft.Office.Interop.Excel.Worksheet = Nothing
 
         Dim leftHeaderCode As String = Nothing
         Dim centerFooterCode As String = Nothing
@@ -324,7 +324,7 @@ Friend Class AU4x8314
 
             ' Only the first sheet is checked, matching the name stored at index 0 of
             ' SheetsNames.
-            workSheet = CType(workBook.Sheets(1), Excel.Worksheet)
+            workSheet = CType(workBook.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet)
 
             ' Separate first-page or odd/even headers would make the single-header check below
             ' incomplete, so they are rejected before any section is read.
@@ -430,11 +430,11 @@ Friend Class AU4x8314
             result.Score = 100
             result.Message = Resources.HtmlWellDone
 
-        Catch pobjException As Exceptions.WindowsApplicationException
+        Catch pobjException As Common.Exceptions.WindowsApplicationException
             TraceHelp.FinTrace([GetType].ToString, "Test")
             Throw
         Catch ex As Exception
-            Dim pobjExept As New Exceptions.WindowsApplicationException(
+            Dim pobjExept As New Common.Exceptions.WindowsApplicationException(
                 "Une erreur est survenue durant la phase du test de la classe : " + [GetType].ToString, ex)
             pobjExept.ErrorNumber = enuExceptionNumber.AU4x8314_Test_Error
             Trace.TraceError("Error : " + pobjExept.ToString)
@@ -462,7 +462,7 @@ Friend Class AU4x8314
             If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' On a warning, all files in the folders are closed before the warning is
                 ' returned. If closing fails, that failure is returned instead.
-                If result.ReadyState = ReadyState.EnuReadyState.Warning Then
+                If result.ReadyState = ReadyState.EnuReadyState.Ko Then
                     Dim result2 As ReadyState
                     result2 = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If result2.ReadyState <> ReadyState.EnuReadyState.Ok Then
@@ -503,11 +503,11 @@ Friend Class AU4x8314
                 Return result
             End If
 
-        Catch pobjException As Exceptions.WindowsApplicationException
+        Catch pobjException As Common.Exceptions.WindowsApplicationException
             TraceHelp.FinTrace([GetType].ToString, "TestComplete")
             Throw
         Catch ex As Exception
-            Dim pobjExept As New Exceptions.WindowsApplicationException(
+            Dim pobjExept As New Common.Exceptions.WindowsApplicationException(
                 "Une erreur est survenue durant la phase du testcomplete de la classe : " + [GetType].ToString, ex)
             pobjExept.ErrorNumber = enuExceptionNumber.AU4x8314_TestComplete_Error
             Trace.TraceError("Error : " + pobjExept.ToString)

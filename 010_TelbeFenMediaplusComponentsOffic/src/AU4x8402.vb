@@ -130,7 +130,7 @@ Friend Class AU4x8402
             ' An invalid application is reported through the returned state rather than by
             ' throwing.
             Dim rsOut As ReadyState = My.Component.PreInit.IsValidApplication(Me.Resources)
-            If rsOut.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If rsOut.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return rsOut
             End If
@@ -258,7 +258,7 @@ Friend Class AU4x8402
             rs = My.Component.PreTest.CommonTasks(Me.Resources)
             ' Each check returns its first non-ready state without grading, so the order of
             ' checks decides which message the learner sees.
-            If rs.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return rs
             End If
@@ -268,7 +268,7 @@ Friend Class AU4x8402
             ' Excel rejects automation calls while a cell is being edited, so this check comes
             ' before any workbook access.
             rs = My.Component.PreTest.IsInEditMode(Me.Resources)
-            If rs.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return rs
             End If
@@ -276,37 +276,37 @@ Friend Class AU4x8402
             ' GetWorkBook fills wbk, which every later check uses, so it must stay ahead of
             ' them.
             rs = My.Component.PreTest.GetWorkBook(Me.Resources, wbk, Me.Paths.WorkingFile(Me.Resources, Resources.GetStringValue("File_DestinationName_1")), Me.Paths)
-            If rs.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return rs
             End If
 
             rs = My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
 
-            If rs.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return rs
             End If
 
             rs = My.Component.PreTest.IsWorkBookActive(Me.Resources, wbk)
-            If rs.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return rs
             End If
 
             rs = My.Component.PreTest.IsSheetNumberOK(Resources, wbk, workbookManager.SheetsCount)
-            If rs.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return rs
             End If
 
             rs = My.Component.PreTest.IsSheetsNameOK(Resources, wbk, workbookManager.SheetsNames)
-            If rs.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return rs
             End If
             rs = My.Component.PreTest.IsCommentOK(Me.Resources, wbk, workbookManager.CommentCells)
-            If rs.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return rs
             End If
@@ -314,7 +314,7 @@ Friend Class AU4x8402
             ' Checks the chart on sheet 1, the sheet that Test measures.
             rs = My.Component.PreTest.IsChartOK(Me.Resources, wbk, 1, chart)
 
-            If rs.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return rs
             End If
@@ -352,7 +352,7 @@ Friend Class AU4x8402
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_A")
                 ' The unit still returns Ready, because a score of 0 is a finished grade and
                 ' not a failure.
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             'Verifie la position du char (par rapport a l'origine x=0 y=0)
@@ -360,7 +360,7 @@ Friend Class AU4x8402
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_SRF")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
             'On affecte le score de 100 si l'object est bien placé dans le graphique
             result.Score = 100
@@ -379,7 +379,7 @@ Friend Class AU4x8402
             chartObjects = Nothing
         End Try
         TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
-        Return New ReadyState(ReadyState.EnuReadyState.Ready)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As ReadyState
@@ -392,14 +392,14 @@ Friend Class AU4x8402
             ' this unit are closed.
             rs = My.Component.TestComplete.CommonTasks(Me.Resources)
 
-            If rs.ReadyState <> ReadyState.EnuReadyState.Ready Then
-                If rs.ReadyState = ReadyState.EnuReadyState.Failed Then
+            If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                If rs.ReadyState = ReadyState.EnuReadyState.Ko Then
                     ' Only a Failed result closes the files in the working and template
                     ' folders before returning. Other non-ready states return with files left
                     ' open.
                     Dim rs2 As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)
 
-                    If rs2.ReadyState <> ReadyState.EnuReadyState.Ready Then
+                    If rs2.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return rs2
                     End If
@@ -410,7 +410,7 @@ Friend Class AU4x8402
             End If
 
             rs = My.Component.PreTest.IsInEditMode(Me.Resources)
-            If rs.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return rs
             End If
@@ -419,7 +419,7 @@ Friend Class AU4x8402
             ' whatever it returns.
             My.Component.TestComplete.CloseWorkingFile(Resources, 1, True)
             rs = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If rs.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return rs
             End If
@@ -428,7 +428,7 @@ Friend Class AU4x8402
             My.Component.TestComplete.RestoreUserParameters(userParameters)
 
             rs = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)
-            If rs.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return rs
             End If

@@ -85,7 +85,7 @@ Friend Class AU4x8403
             Dim rs As AssignedUnit.ReadyState = My.Component.PreInit.IsValidApplication(Me.Resources)
             ' When the application check fails, the method returns before the user
             ' parameters are saved, and userParameters stays Nothing for this instance.
-            If Not rs.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not rs.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace((Me.GetType().ToString()), vcstrMethodName)
                 Return rs
             End If
@@ -269,7 +269,7 @@ Friend Class AU4x8403
 
             ' Appel des opérations comunnes à tous les PreTest d'Excel
             rs = My.Component.PreTest.CommonTasks(Resources)
-            If Not rs.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not rs.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace((Me.GetType().ToString()), vcstrMethodName)
                 Return rs
             End If
@@ -278,98 +278,98 @@ Friend Class AU4x8403
             ' Activation de l'appli avant le test pour le test isinEditMode, passage en mode édition a partir de mode lecture 
             My.Component.ApplicationManager.Activate()
             rs = My.Component.PreTest.IsInEditMode(Resources)
-            If Not rs.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not rs.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace((Me.GetType().ToString()), vcstrMethodName)
                 Return rs
             End If
 
             ' Test : est on bien dans un classeur ?
             rs = My.Component.PreTest.GetWorkBook(Resources, objWorkbook, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If Not rs.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not rs.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace((Me.GetType().ToString()), vcstrMethodName)
                 Return rs
             End If
 
             ' Test du nom du classeur
             rs = My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
-            If Not rs.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not rs.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace((Me.GetType().ToString()), vcstrMethodName)
                 Return rs
             End If
 
             ' Test le titre du classeur actif
             rs = My.Component.PreTest.IsWorkBookActive(Resources, objWorkbook)
-            If Not rs.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not rs.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace((Me.GetType().ToString()), vcstrMethodName)
                 Return rs
             End If
 
             ' Test du nombre de feuilles au classeur
             rs = My.Component.PreTest.IsSheetNumberOK(Resources, objWorkbook, workbookManager.SheetsCount)
-            If Not rs.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not rs.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace((Me.GetType().ToString()), vcstrMethodName)
                 Return rs
             End If
 
             ' Test du nom des feuilles du classeur
             rs = My.Component.PreTest.IsSheetsNameOK(Resources, objWorkbook, workbookManager.SheetsNames)
-            If Not rs.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not rs.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace((Me.GetType().ToString()), vcstrMethodName)
                 Return rs
             End If
 
             ' Test de présence des commentaires attendus 
             rs = My.Component.PreTest.IsCommentOK(Resources, objWorkbook, workbookManager.CommentCells)
-            If Not rs.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not rs.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace((Me.GetType().ToString()), vcstrMethodName)
                 Return rs
             End If
 
             ' Fetch the chart
             rs = My.Component.PreTest.IsChartOK(Resources, objWorkbook, 1, chart)
-            If Not rs.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not rs.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace((Me.GetType().ToString()), vcstrMethodName)
                 Return rs
             End If
 
             ' Test de validité de la source des données du graphique et de son existence
             rs = My.Component.PreTest.All4SeriesOK(Resources, objWorkbook, 1, chart)
-            If Not rs.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not rs.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace((Me.GetType().ToString()), vcstrMethodName)
                 Return rs
             End If
 
             'Véfification de l'absence de valeur dans les cellules
             rs = My.Component.PreTest.IsEmptyCell(Resources, CType(objWorkbook.Sheets(1), Worksheet), New String() {"H5:K5"})
-            If Not rs.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not rs.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace((Me.GetType().ToString()), vcstrMethodName)
                 Return rs
             End If
 
             'Teste si les cellules contiennent des valeurs par "validation de donnée"
             rs = My.Component.PreTest.IsValidCell(Resources, CType(objWorkbook.Sheets(1), Worksheet), New String() {"G5:K5"})
-            If Not rs.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not rs.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace((Me.GetType().ToString()), vcstrMethodName)
                 Return rs
             End If
 
             ' Test du type des cellules (type numérique pour les valeurs numériques)
             rs = My.Component.PreTest.TypeCellsOk(Resources, CType(objWorkbook.Sheets(1), Worksheet), New String() {"H5:K5"}, "Double", False)
-            If Not rs.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not rs.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace((Me.GetType().ToString()), vcstrMethodName)
                 Return rs
             End If
 
             'test les cellule cible pour verifier si elles contiennent bien la valeur zero
             rs = My.Component.PreTest.valueZeroInCells(Resources, CType(objWorkbook.Sheets(1), Worksheet), New String() {"H5:K5"})
-            If Not rs.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not rs.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace((Me.GetType().ToString()), vcstrMethodName)
                 Return rs
             End If
 
             ' Verification que les cellules "format texte" n'ont pas été modifiées par rapport à leur valeur d'initialisation
             rs = My.Component.PreTest.HasModifiedCells(Of String, String)(Resources, CType(objWorkbook.Sheets(1), Worksheet), workbookManager.CellsReferenceText, My.Component.PreTest.ValueType.TEXT)
-            If Not rs.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not rs.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace((Me.GetType().ToString()), vcstrMethodName)
                 Return rs
             End If
@@ -430,13 +430,13 @@ Friend Class AU4x8403
                 ' AU4x8403_Test_Error.
                 result.Message = Resources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace((Me.GetType().ToString()), vcstrMethodName, "Html_Response_SRF")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             Catch ex As System.Runtime.InteropServices.COMException
                 ' si rien d'autre ne répond, on signale les "trop de processus à Excel"
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace((Me.GetType().ToString()), vcstrMethodName, "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End Try
 
             ' récupération de la collection graphique
@@ -453,7 +453,7 @@ Friend Class AU4x8403
                     result.Score = 0
                     result.Message = Resources.GetStringValue("Html_Response_C")
                     TraceHelp.FinTrace((Me.GetType().ToString()), vcstrMethodName, "Html_Response_C")
-                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
             Next
 
@@ -462,7 +462,7 @@ Friend Class AU4x8403
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace((Me.GetType().ToString()), vcstrMethodName, "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             ' This is the only path that sets a score of 100.
             result.Score = 100
@@ -490,7 +490,7 @@ Friend Class AU4x8403
         End Try
 
         TraceHelp.FinTrace((Me.GetType().ToString()), vcstrMethodName, "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
 
     End Function
@@ -503,14 +503,14 @@ Friend Class AU4x8403
         Try
 
             rs = My.Component.TestComplete.CommonTasks(Resources)
-            If Not rs.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not rs.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' A Complete state from the common tasks still closes every file in the
                 ' exercise folders before it is returned. A failed close replaces the
                 ' Complete state with its own result. Any other state that is not Ready
                 ' returns at once, without closing anything.
-                If rs.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Complete Then
+                If rs.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     Dim resClose As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If Not resClose.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                    If Not resClose.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace((Me.GetType().ToString()), vcstrMethodName)
                         Return resClose
                     End If
@@ -524,7 +524,7 @@ Friend Class AU4x8403
             rs = My.Component.PreTest.IsInEditMode(Resources)
             ' A state that is not Ready here returns before any file is closed or any
             ' setting is restored.
-            If Not rs.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not rs.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace((Me.GetType().ToString()), vcstrMethodName)
                 Return rs
             End If
@@ -536,7 +536,7 @@ Friend Class AU4x8403
             rs = My.Component.TestComplete.CloseOtherFiles(Resources)
             ' A state that is not Ready here returns before RestoreUserParameters runs, so
             ' the learner's settings are only restored once the other files have closed.
-            If Not rs.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not rs.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace((Me.GetType().ToString()), vcstrMethodName)
                 Return rs
             End If
@@ -546,7 +546,7 @@ Friend Class AU4x8403
 
             ' Fermeture de tous les fichiers Jalralor ouverts
             rs = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-            If Not rs.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not rs.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace((Me.GetType().ToString()), vcstrMethodName)
                 Return rs
             End If

@@ -78,7 +78,7 @@ Friend Class AU4x8405
             Dim objValidApplicationReadyState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.PreInit.IsValidApplication(Me.Resources)
             ' Any state other than Init is handed back as is, and MyBase.PreInit is not
             ' called.
-            If (objValidApplicationReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Init) Then
+            If (objValidApplicationReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return objValidApplicationReadyState
             End If
@@ -234,7 +234,7 @@ Friend Class AU4x8405
             ' Order matters: the workbook is fetched into myWorkbook before any check that
             ' uses it.
             objResult = My.Component.PreTest.CommonTasks(Me.Resources)
-            If (objResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Init) Then
+            If (objResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return objResult
             End If
@@ -243,49 +243,49 @@ Friend Class AU4x8405
 
             'Checks EditMode
             objResult = My.Component.PreTest.IsInEditMode(Resources)
-            If (objResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Init) Then
+            If (objResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return objResult
             End If
 
             'Checks worbook is open
             objResult = My.Component.PreTest.GetWorkBook(Me.Resources, myWorkbook, Paths.WorkingFile(Me.Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If (objResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Init) Then
+            If (objResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return objResult
             End If
 
             'Checks copied File
             objResult = My.Component.PreTest.IsWorkBookHide(Me.Resources, Resources.GetStringValue("File_DestinationName_1"))
-            If (objResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Init) Then
+            If (objResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return objResult
             End If
 
             'Checks worbook active
             objResult = My.Component.PreTest.IsWorkBookActive(Resources, myWorkbook)
-            If (objResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Init) Then
+            If (objResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return objResult
             End If
 
             'Check sheets number
             objResult = My.Component.PreTest.IsSheetNumberOK(Resources, myWorkbook, workbookManager.SheetsCount)
-            If (objResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Init) Then
+            If (objResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return objResult
             End If
 
             'Check sheets names
             objResult = My.Component.PreTest.IsSheetsNameOK(Resources, myWorkbook, workbookManager.SheetsNames)
-            If (objResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Init) Then
+            If (objResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return objResult
             End If
 
             'Check comments
             objResult = My.Component.PreTest.IsCommentOK(Resources, myWorkbook, workbookManager.CommentCells)
-            If (objResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Init) Then
+            If (objResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return objResult
             End If
@@ -293,49 +293,49 @@ Friend Class AU4x8405
             'Check if the chart exists
             objResult = My.Component.PreTest.IsChartOK(Resources, myWorkbook, 1, chart)
 
-            If (objResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Init) Then
+            If (objResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return objResult
             End If
 
             objResult = My.Component.PreTest.All4SeriesOK(Resources, myWorkbook, 1, chart)
 
-            If (objResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Init) Then
+            If (objResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return objResult
             End If
 
             'Check if empty cell
             objResult = My.Component.PreTest.IsEmptyCell(Resources, myWorkbook.Sheets(1), New String() {"H5:K5"})
-            If (objResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Init) Then
+            If (objResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return objResult
             End If
 
             'Check if valid cells
             objResult = My.Component.PreTest.IsValidCell(Resources, myWorkbook.Sheets(1), New String() {"G5:K5"})
-            If (objResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Init) Then
+            If (objResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return objResult
             End If
 
             'Checks if good type
             objResult = My.Component.PreTest.TypeCellsOk(Resources, myWorkbook.Sheets(1), New String() {"H5:K5"}, "Double", False)
-            If (objResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Init) Then
+            If (objResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return objResult
             End If
 
             'Checks if value Different Zero
             objResult = My.Component.PreTest.valueZeroInCells(Resources, myWorkbook.Sheets(1), New String() {"H5:K5"})
-            If (objResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Init) Then
+            If (objResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return objResult
             End If
 
             'Checks if cells have been modified
             objResult = My.Component.PreTest.HasModifiedCells(Resources, myWorkbook.Sheets(1), workbookManager.CellsReferenceText, My.Component.PreTest.ValueType.TEXT)
-            If (objResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Init) Then
+            If (objResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return objResult
             End If
@@ -384,12 +384,12 @@ Friend Class AU4x8405
                     TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_B")
                     ' Every grading outcome returns Init. The pass or fail result travels only
                     ' in result.Score and result.Message.
-                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Init)
+                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                 Else
                     result.Score = 0
                     result.Message = Resources.GetStringValue("Html_Response_SRF")
                     TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_SRF")
-                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Init)
+                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
             End If
 
@@ -400,7 +400,7 @@ Friend Class AU4x8405
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_SRF")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Init)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' This point is reached only when the series fill and all five border indexes
@@ -426,7 +426,7 @@ Friend Class AU4x8405
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Ok")
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Init)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -442,11 +442,11 @@ Friend Class AU4x8405
             Dim objResult As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Me.Resources)
             ' When CommonTasks asks to close, the plug-in folders are cleaned before its state
             ' is returned. Any other non-Init state is returned without cleanup.
-            If (objResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Init) Then
-                If (objResult.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Close) Then
+            If (objResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
+                If (objResult.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko) Then
                     Dim objResultClose As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
 
-                    If (objResultClose.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Init) Then
+                    If (objResultClose.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                         TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                         Return objResultClose
                     End If
@@ -458,7 +458,7 @@ Friend Class AU4x8405
 
             'Checks EditMode
             objResult = My.Component.PreTest.IsInEditMode(Resources)
-            If (objResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Init) Then
+            If (objResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return objResult
             End If
@@ -468,7 +468,7 @@ Friend Class AU4x8405
 
             'close other opened files
             objResult = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If (objResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Init) Then
+            If (objResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return objResult
             End If
@@ -479,7 +479,7 @@ Friend Class AU4x8405
             'close useless files of plugin
             objResult = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
 
-            If (objResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Init) Then
+            If (objResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return objResult
             End If

@@ -153,7 +153,7 @@ Friend Class AU4x8407
                 ' workbook until then.
                 My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Microsoft.Office.Interop.Excel.XlWindowState.xlMaximized
             End If
-            My.Component.Init.FinalTasks(Paths.Folder(Resources))
+            My.Component.Init.FinalTasks(Paths.WorkingFolder(Resources))
         Catch webAppEx As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
 
@@ -436,10 +436,10 @@ Friend Class AU4x8407
             If TestComplete.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only a Fail from CommonTasks triggers closing all files before returning. Any
                 ' other state that is not Ok is returned without closing anything.
-                If TestComplete.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Fail Then
+                If TestComplete.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
 
                     Dim Result1 As AssignedUnit.ReadyState
-                    Result1 = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.Folder(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)
+                    Result1 = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)
 
                     If Result1.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
@@ -478,7 +478,7 @@ Friend Class AU4x8407
             ' this field is still Nothing.
             My.Component.TestComplete.RestoreUserParameters(userParameters)
 
-            TestComplete = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.Folder(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)
+            TestComplete = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)
             If TestComplete.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
 

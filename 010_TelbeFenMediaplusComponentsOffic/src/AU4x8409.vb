@@ -60,7 +60,7 @@ Friend Class AU4x8409
             Dim result As AssignedUnit.ReadyState = My.Component.PreInit.IsValidApplication(Me.Resources)
             ' A failed application check is returned as is, before CommonTasks or the settings
             ' save runs.
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.enuOk Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), FUNCTION_NAME_AS_STRING)
                 Return result
             End If
@@ -209,7 +209,7 @@ Friend Class AU4x8409
             ' Each check returns its state at the first failure, in this order. Later checks
             ' assume the earlier ones passed, for example a located book before sheet and
             ' chart checks.
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.enuOk Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), FUNCTION_NAME_AS_STRING)
                 Return result
             End If
@@ -217,45 +217,45 @@ Friend Class AU4x8409
             My.Component.ApplicationManager.Activate()
 
             result = My.Component.PreTest.IsInEditMode(Me.Resources)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.enuOk Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), FUNCTION_NAME_AS_STRING)
                 Return result
             End If
 
             result = My.Component.PreTest.GetWorkBook(Me.Resources, book, Me.Paths.WorkingFile(Me.Resources, _
             DirectCast(Me.Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1")), Me.Paths)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.enuOk Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), FUNCTION_NAME_AS_STRING)
                 Return result
             End If
 
             result = My.Component.PreTest.IsWorkBookHide(Me.Resources, DirectCast(Me.Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.enuOk Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), FUNCTION_NAME_AS_STRING)
                 Return result
             End If
 
             ' The book filled in by GetWorkBook is the one all later checks inspect.
             result = My.Component.PreTest.IsWorkBookActive(Me.Resources, book)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.enuOk Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), FUNCTION_NAME_AS_STRING)
                 Return result
             End If
 
             result = My.Component.PreTest.IsSheetNumberOK(Me.Resources, book, Me.workbookManager.SheetsCount)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.enuOk Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), FUNCTION_NAME_AS_STRING)
                 Return result
             End If
 
             result = My.Component.PreTest.IsSheetsNameOK(Me.Resources, book, Me.workbookManager.SheetsNames)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.enuOk Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), FUNCTION_NAME_AS_STRING)
                 Return result
             End If
 
             result = My.Component.PreTest.IsCommentOK(DirectCast(Me.Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager), book, Me.workbookManager.CommentCells)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.enuOk Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), FUNCTION_NAME_AS_STRING)
                 Return result
             End If
@@ -263,13 +263,13 @@ Friend Class AU4x8409
             ' IsChartOK and All4SeriesOK are given Me.chart. AxisY_OK and Test depend on it
             ' after them, so these checks must stay ahead of both.
             result = My.Component.PreTest.IsChartOK(Me.Resources, book, 1, Me.chart)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.enuOk Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), FUNCTION_NAME_AS_STRING)
                 Return result
             End If
 
             result = My.Component.PreTest.All4SeriesOK(Me.Resources, book, 1, Me.chart)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.enuOk Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), FUNCTION_NAME_AS_STRING)
                 Return result
             End If
@@ -277,13 +277,13 @@ Friend Class AU4x8409
             ' The values recorded in InitComplete are compared here as numbers. Editing H8:K8
             ' on the first sheet stops grading before the axis is looked at.
             result = My.Component.PreTest.HasModifiedCells(Of String, Double)(Me.Resources, CType(book.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet), Me.workbookManager.CellsReferenceValue, My.Component.PreTest.ValueType.NUMERIC)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.enuOk Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), FUNCTION_NAME_AS_STRING)
                 Return result
             End If
 
             result = Me.AxisY_OK(Me.Resources, Me.chart)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.enuOk Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), FUNCTION_NAME_AS_STRING)
                 Return result
             End If
@@ -330,13 +330,13 @@ Friend Class AU4x8409
                     ' Score NON validé, on renvoit le message "Attention, le contrôle doit être géré manuellement"
                     result.Message = DirectCast(Me.Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_SRF")
                     Tools.TraceHelp.FinTrace(Me.GetType().ToString(), FUNCTION_NAME_AS_STRING, "Html_Response_SRF")
-                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.enuOk)
+                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                 Else
                     result.Score = 0
                     ' Score validé à 0, on renvoit le message 'Vous avez changé la seconde unité majeure par ...
                     result.Message = DirectCast(Me.Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_B").Replace("#1", axis.MajorUnit.ToString())
                     Tools.TraceHelp.FinTrace(Me.GetType().ToString(), FUNCTION_NAME_AS_STRING, "Html_Response_B")
-                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.enuOk)
+                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
             End If
 
@@ -362,7 +362,7 @@ Friend Class AU4x8409
         End Try
 
         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), FUNCTION_NAME_AS_STRING, "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.enuOk)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As AssignedUnit.ReadyState
@@ -375,13 +375,13 @@ Friend Class AU4x8409
             ' A state other than enuOk ends TestComplete here. enuAssignedUnitOk first closes
             ' every file in the working and template folders, and returns the close failure
             ' instead if that close fails.
-            If enuReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.enuOk Then
+            If enuReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
-                If enuReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.enuAssignedUnitOk Then
+                If enuReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     ' Files are closed even on this non-Ok path, so no working or template
                     ' file stays open after a completed unit.
                     Dim enuReadyStateCloseAllFile As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-                    If enuReadyStateCloseAllFile.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.enuOk Then
+                    If enuReadyStateCloseAllFile.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), FUNCTION_NAME_AS_STRING)
                         Return enuReadyStateCloseAllFile
                     End If
@@ -394,7 +394,7 @@ Friend Class AU4x8409
             enuReadyState = My.Component.PreTest.IsInEditMode(Me.Resources)
             ' Edit mode is checked before anything is closed, so a refusal leaves every file
             ' open.
-            If enuReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.enuOk Then
+            If enuReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), FUNCTION_NAME_AS_STRING)
                 Return enuReadyState
             End If
@@ -405,7 +405,7 @@ Friend Class AU4x8409
             My.Component.TestComplete.CloseWorkingFile(Me.Resources, 1, True)
 
             enuReadyState = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If enuReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.enuOk Then
+            If enuReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), FUNCTION_NAME_AS_STRING)
                 Return enuReadyState
             End If
@@ -415,7 +415,7 @@ Friend Class AU4x8409
             ' A final sweep closes anything still open in the working and template folders
             ' after the settings restore.
             enuReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-            If enuReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.enuOk Then
+            If enuReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), FUNCTION_NAME_AS_STRING)
                 Return enuReadyState
             End If
@@ -463,7 +463,7 @@ Friend Class AU4x8409
             Catch exep As System.Exception
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), FUNCTION_NAME_AS_STRING, "ShowDialogAndStartAgain")
                 ' The message carried back is whatever was filled in before the failure.
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.enuPleaseStartAgain, message)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, message)
             End Try
 
             Const xlTickLabelPositionNone As Integer = -4142
@@ -472,7 +472,7 @@ Friend Class AU4x8409
             ' and is asked to start again, and no score is given.
             If axisY.TickLabelPosition = xlTickLabelPositionNone Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), FUNCTION_NAME_AS_STRING, "ShowDialogAndStartAgain")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.enuPleaseStartAgain, message)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, message)
             End If
 
         Catch excepMedia As TelbeFen.Common.Exceptions.WindowsApplicationException
@@ -491,7 +491,7 @@ Friend Class AU4x8409
 
         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), FUNCTION_NAME_AS_STRING, "OK")
         ' Success still carries the warning message, but the state is enuOk.
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.enuOk, message)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok, message)
     End Function
 #End Region
 

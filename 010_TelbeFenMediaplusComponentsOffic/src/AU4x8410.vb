@@ -68,7 +68,7 @@ Friend Class AU4x8410
             Dim state As AssignedUnit.ReadyState = My.Component.PreInit.IsValidApplication(Resources)
             ' If the environment check fails, the method returns before CommonTasks and before the
             ' user's settings are saved.
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return state
             End If
@@ -106,7 +106,7 @@ Friend Class AU4x8410
             'Création des informations sur le(s) paramètre(s) d'initialisation.
             Dim FolderInfos As New FolderInfos With {
                 .SourceFolder = Paths.SourceFilePath,
-                .DestinationFolder = Paths.Working(Resources)
+                .DestinationFolder = Paths.WorkingFolder(Resources)
             }
             FileInfos = New FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
             FolderInfos.FileInfosList.Add(FileInfos)
@@ -121,7 +121,7 @@ Friend Class AU4x8410
             If WKB IsNot Nothing Then My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Microsoft.Office.Interop.Excel.XlWindowState.xlMaximized
 
             ' This runs only after the copy and open have succeeded.
-            My.Component.Init.FinalTasks(Paths.Working(Resources))
+            My.Component.Init.FinalTasks(Paths.WorkingFolder(Resources))
 
         Catch WindowsEx1 As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString, "Init")
@@ -223,7 +223,7 @@ Friend Class AU4x8410
         Try
 
             ReadyState = My.Component.PreTest.CommonTasks(Resources)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return ReadyState
             End If
@@ -231,76 +231,76 @@ Friend Class AU4x8410
             My.Component.ApplicationManager.Activate()
 
             ReadyState = My.Component.PreTest.IsInEditMode(Resources)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return ReadyState
             End If
 
             ' WorkBook is filled by this call, and every check below uses it.
             ReadyState = My.Component.PreTest.GetWorkBook(Resources, WorkBook, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return ReadyState
             End If
 
             ReadyState = My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return ReadyState
             End If
 
             ReadyState = My.Component.PreTest.IsWorkBookActive(Resources, WorkBook)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return ReadyState
             End If
 
             ReadyState = My.Component.PreTest.IsSheetNumberOK(Resources, WorkBook, workbookManager.SheetsCount)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return ReadyState
             End If
 
             ReadyState = My.Component.PreTest.IsSheetsNameOK(Resources, WorkBook, workbookManager.SheetsNames)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return ReadyState
             End If
 
             ReadyState = My.Component.PreTest.IsCommentOK(Resources, WorkBook, workbookManager.CommentCells)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return ReadyState
             End If
 
             ' The chart handed back here is kept in the field for Test to grade.
             ReadyState = My.Component.PreTest.IsChartOK(Resources, WorkBook, 1, chart)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return ReadyState
             End If
 
             ReadyState = My.Component.PreTest.HasModifiedCells(Resources, DirectCast(WorkBook.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet), workbookManager.CellsReferenceText, My.Component.PreTest.ValueType.TEXT)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return ReadyState
             End If
 
             ReadyState = My.Component.PreTest.HasModifiedCells(Resources, DirectCast(WorkBook.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet), workbookManager.CellsReferenceFormula, My.Component.PreTest.ValueType.FORMULA)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return ReadyState
             End If
 
             ' These are the same cells as the formula snapshot and the series values.
             ReadyState = My.Component.PreTest.IsValidCell(Resources, DirectCast(WorkBook.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet), New String() {"H8:K8"})
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return ReadyState
             End If
 
             ReadyState = My.Component.PreTest.valueZeroInCells(Resources, DirectCast(WorkBook.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet), New String() {"H8:K8"})
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return ReadyState
             End If
@@ -346,7 +346,7 @@ Friend Class AU4x8410
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_SRF")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Success)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             serie5 = CType(chart.SeriesCollection(5), Microsoft.Office.Interop.Excel.Series)
@@ -355,7 +355,7 @@ Friend Class AU4x8410
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Success)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             result.Score = 100
@@ -378,7 +378,7 @@ Friend Class AU4x8410
             chart = Nothing
         End Try
         TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Success)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -391,14 +391,14 @@ Friend Class AU4x8410
         Try
 
             Dim ReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Resources)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only a Failed state triggers closing every file in the working and template
                 ' folders. Any other non-success is returned as is. If that cleanup itself fails,
                 ' its state is returned instead of the original one.
-                If ReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Failed Then
+                If ReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim FReadyState As AssignedUnit.ReadyState
-                    FReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.Working(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If FReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+                    FReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
+                    If FReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                         Return FReadyState
                     End If
@@ -408,7 +408,7 @@ Friend Class AU4x8410
             End If
 
             ReadyState = My.Component.PreTest.IsInEditMode(Resources)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return ReadyState
             End If
@@ -417,7 +417,7 @@ Friend Class AU4x8410
             My.Component.TestComplete.CloseWorkingFile(Resources, 1, True)
 
             ReadyState = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return ReadyState
             End If
@@ -426,8 +426,8 @@ Friend Class AU4x8410
             ' and before the final folder sweep.
             My.Component.TestComplete.RestoreUserParameters(userParameters)
 
-            ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.Working(Resources), Paths.TemplateFolder(Resources), Resources)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return ReadyState
             End If

@@ -494,7 +494,7 @@ Friend Class AU4x8418
                 ' Only RunError closes the files in the working and template folders before
                 ' returning. Any other non-Ok state is returned with the files left open. If
                 ' that cleanup itself fails, its state replaces the original one.
-                If state.ReadyState = ReadyState.EnuReadyState.RunError Then
+                If state.ReadyState = ReadyState.EnuReadyState.Ko Then
                     'Active Environment
                     Dim readyStateCloseWorkingFiles = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If readyStateCloseWorkingFiles.ReadyState <> ReadyState.EnuReadyState.Ok Then
@@ -586,7 +586,7 @@ Friend Class AU4x8418
     ''' the field of the same name. When nothing matches, textBox is left as it was and the
     ''' learner gets a warning with ShowDialogAndStartAgain.
     ''' </summary>
-    Friend Function IsTextBoxOK(ByVal appResources As ResourceManager, ByVal workbook As Workbook, ByVal NumSheet As Integer, ByRef textBox As Shape) As ReadyState
+    Friend Function IsTextBoxOK(ByVal appResources As V1.ResourceManager, ByVal workbook As Workbook, ByVal NumSheet As Integer, ByRef textBox As Shape) As ReadyState
         Dim content As New MessageBoxContent()
         Dim worksheet As Worksheet = Nothing
         Dim shape As Shape = Nothing

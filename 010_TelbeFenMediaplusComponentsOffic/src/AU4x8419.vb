@@ -87,7 +87,7 @@ Friend Class AU4x8419
 
             ' Tester si la feuille courante est capable de lancer l’assigned-unit.
             Dim result As AssignedUnit.ReadyState = My.Component.PreInit.IsValidApplication(Resources)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Succeeded Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Every exit path closes the trace before leaving, so each DebutTrace is paired
                 ' with a FinTrace.
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
@@ -268,7 +268,7 @@ Friend Class AU4x8419
             ' Each check below returns its status at the first failure. Their order decides which
             ' message the learner gets, for example a changed sheet count is reported before
             ' changed names.
-            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Succeeded Then
+            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnValue
             End If
@@ -279,7 +279,7 @@ Friend Class AU4x8419
             ' The application is activated first so the edit-mode check runs against the
             ' foreground application.
             returnValue = My.Component.PreTest.IsInEditMode(Resources)
-            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Succeeded Then
+            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnValue
             End If
@@ -289,14 +289,14 @@ Friend Class AU4x8419
             returnValue = My.Component.PreTest.GetWorkBook(Resources, wb, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
             ' GetWorkBook fills wb by reference. Every later check uses that wb, so this step must
             ' stay before them.
-            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Succeeded Then
+            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnValue
             End If
 
             ' S'assurer que le document source n'est pas ouvert en mode masqué.
             returnValue = My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
-            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Succeeded Then
+            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnValue
             End If
@@ -304,7 +304,7 @@ Friend Class AU4x8419
             ' S'assurer que le document source soit le classeur actif.
             ' Si cette étape échoue, l’unité affectée sort immédiatement avec le statut "notified failed". 
             returnValue = My.Component.PreTest.IsWorkBookActive(Resources, wb)
-            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Succeeded Then
+            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnValue
             End If
@@ -312,7 +312,7 @@ Friend Class AU4x8419
             ' Contrôle supplémentaire
             ' Vérifier que le nombre de feuille corresponde à l'original
             returnValue = My.Component.PreTest.IsSheetNumberOK(Resources, wb, workbookManager.SheetsCount)
-            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Succeeded Then
+            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnValue
             End If
@@ -320,14 +320,14 @@ Friend Class AU4x8419
             ' Contrôle supplémentaire
             ' Vérifier que le nom de feuilles correspond à l'original
             returnValue = My.Component.PreTest.IsSheetsNameOK(Resources, wb, workbookManager.SheetsNames)
-            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Succeeded Then
+            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnValue
             End If
 
             ' S'assurer que l'élève a ajouté le commentaire dans la cellule d'index 1 de sheet 1.
             returnValue = My.Component.PreTest.IsCommentOK(Resources, wb, workbookManager.CommentCells)
-            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Succeeded Then
+            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnValue
             End If
@@ -335,7 +335,7 @@ Friend Class AU4x8419
             ' Vérifier la shape de la feuille d'index 1.
             returnValue = My.Component.PreTest.IsShapeOK(Resources, wb, 1, workbookManager.Shape)
             ' Sheet index 1 matches the sheet scanned in InitComplete and the sheet read in Test.
-            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Succeeded Then
+            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnValue
             End If
@@ -401,7 +401,7 @@ Friend Class AU4x8419
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Succeeded)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Vérifier que la largeur de la zone de texte est de 9 cm
@@ -409,7 +409,7 @@ Friend Class AU4x8419
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Succeeded)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             ' Only reached when both height and width match.
             result.Score = 100
@@ -428,7 +428,7 @@ Friend Class AU4x8419
             iterS = Nothing
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Succeeded)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     ''' <summary>
@@ -443,13 +443,13 @@ Friend Class AU4x8419
             ' S'assurer qu'il n'y a pas doublon de classeur (source et cible) 
             Dim returnValue As AssignedUnit.ReadyState
             returnValue = My.Component.TestComplete.CommonTasks(Resources)
-            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Succeeded Then
+            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only a Failed status triggers closing the files in the working folders before
                 ' leaving. If that close fails, its status is returned instead of the one from
                 ' CommonTasks. Any other non-success status is returned as it is.
-                If returnValue.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Failed Then
+                If returnValue.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim returnValue1 As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If returnValue1.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Succeeded Then
+                    If returnValue1.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return returnValue1
                     End If
@@ -461,7 +461,7 @@ Friend Class AU4x8419
             ' Basculer l'application en mode normal (si elle est en mode 'ADVANCED EDIT') 
             ' Si cela échoue, l'AU sort avec le status "échec".
             returnValue = My.Component.PreTest.IsInEditMode(Resources)
-            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Succeeded Then
+            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return returnValue
             End If
@@ -471,7 +471,7 @@ Friend Class AU4x8419
 
             ' Fermer tous les fichiers (autres que WD) qui ne sont pas dans les dossier Emane, Eniexe, Template.
             returnValue = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Succeeded Then
+            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return returnValue
             End If
@@ -483,7 +483,7 @@ Friend Class AU4x8419
             returnValue = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
             ' User parameters were restored just before this step, so they are back even if this
             ' final close fails.
-            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Succeeded Then
+            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return returnValue
             End If

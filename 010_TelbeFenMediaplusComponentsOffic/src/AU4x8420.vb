@@ -481,7 +481,7 @@ Friend Class AU4x8420
         Return MyBase.Init()
     End Function
 
-    Friend Function IsTextBoxEmpty(resources As ResourceManager, sheet As Microsoft.Office.Interop.Excel.Worksheet, nameTextBox As String) As AssignedUnit.ReadyState
+    Friend Function IsTextBoxEmpty(resources As V1.ResourceManager, sheet As Microsoft.Office.Interop.Excel.Worksheet, nameTextBox As String) As AssignedUnit.ReadyState
         Dim objMessageBoxContent As New MessageBoxContent()
 
         TraceHelp.DebutTrace(Me.GetType().ToString, "IsTextBoxEmpty")

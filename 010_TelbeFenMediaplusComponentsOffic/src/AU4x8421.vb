@@ -88,7 +88,7 @@ Friend Class AU4x8421 : Inherits AssignedUnitModel
         Try
             Dim state As ReadyState
             state = My.Component.PreInit.IsValidApplication(Resources)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Valid Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return state
             End If
@@ -273,7 +273,7 @@ Friend Class AU4x8421 : Inherits AssignedUnitModel
             ' and the later checks are skipped.
             state = My.Component.PreTest.CommonTasks(Resources)
 
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Valid Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
@@ -284,7 +284,7 @@ Friend Class AU4x8421 : Inherits AssignedUnitModel
             ''' Vérifier si le fichier est dans le mode édition
             state = My.Component.PreTest.IsInEditMode(Resources)
 
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Valid Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
@@ -292,7 +292,7 @@ Friend Class AU4x8421 : Inherits AssignedUnitModel
             ''Vérifier que le classeur existe une variable Workbook  
             state = My.Component.PreTest.GetWorkBook(Resources, wb, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
 
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Valid Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
@@ -300,7 +300,7 @@ Friend Class AU4x8421 : Inherits AssignedUnitModel
             ' Vérifier que le classeur est masqué
             state = My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
 
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Valid Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
@@ -308,7 +308,7 @@ Friend Class AU4x8421 : Inherits AssignedUnitModel
             ' Vérifier que le classeur est actif
             state = My.Component.PreTest.IsWorkBookActive(Resources, wb)
 
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Valid Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
@@ -316,7 +316,7 @@ Friend Class AU4x8421 : Inherits AssignedUnitModel
             ' Vérifie le nombre de feuilles du classeur actif
             state = My.Component.PreTest.IsSheetNumberOK(Resources, wb, workbookTracker.SheetsCount)
 
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Valid Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
@@ -324,7 +324,7 @@ Friend Class AU4x8421 : Inherits AssignedUnitModel
             ' Vérifie le noms des feuilles du classeur actif
             state = My.Component.PreTest.IsSheetsNameOK(Resources, wb, workbookTracker.SheetsNames)
 
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Valid Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
@@ -332,7 +332,7 @@ Friend Class AU4x8421 : Inherits AssignedUnitModel
             ' Vérifie que les commentaires sont insérés dans les cellules
             state = My.Component.PreTest.IsCommentOK(Resources, wb, workbookTracker.CommentCells)
 
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Valid Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
@@ -340,7 +340,7 @@ Friend Class AU4x8421 : Inherits AssignedUnitModel
             ' Vérifie qu'il existe une forme dans la bonne feuille
             state = My.Component.PreTest.IsShapeOK(Resources, wb, 1, workbookTracker.Shape)
 
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Valid Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
@@ -391,7 +391,7 @@ Friend Class AU4x8421 : Inherits AssignedUnitModel
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
                 ' A wrong shape still counts as a finished check. Valid is returned, and the
                 ' failure message goes in result.
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Valid)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             result.Score = 100
             result.Message = Resources.HtmlWellDone
@@ -411,7 +411,7 @@ Friend Class AU4x8421 : Inherits AssignedUnitModel
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Valid)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     ''' -----------------------------------------------------------------------------
@@ -430,17 +430,17 @@ Friend Class AU4x8421 : Inherits AssignedUnitModel
             Dim state As ReadyState
             state = My.Component.TestComplete.CommonTasks(Resources)
 
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Valid Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' When a close order is pending, files in the working and template folders are
                 ' closed. The original non-Valid state is still returned, so user parameters
                 ' are not restored on this path.
-                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.CloseOrderPending Then
+                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
 
                     Dim readyStateCloseAllFilesInJalralorFolders As ReadyState =
                         My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
 
-                    If readyStateCloseAllFilesInJalralorFolders.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Valid Then
+                    If readyStateCloseAllFilesInJalralorFolders.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return readyStateCloseAllFilesInJalralorFolders
                     End If
@@ -452,7 +452,7 @@ Friend Class AU4x8421 : Inherits AssignedUnitModel
             ''' Vérifier si le fichier est dans le mode édition
             state = My.Component.PreTest.IsInEditMode(Resources)
 
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Valid Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return state
             End If
@@ -463,7 +463,7 @@ Friend Class AU4x8421 : Inherits AssignedUnitModel
             ''' Fermer tous les fichiers  
             state = My.Component.TestComplete.CloseOtherFiles(Resources)
 
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Valid Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return state
             End If
@@ -472,7 +472,7 @@ Friend Class AU4x8421 : Inherits AssignedUnitModel
             My.Component.TestComplete.RestoreUserParameters(savedUserParameters)
             state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
 
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Valid Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return state
             End If

@@ -61,12 +61,12 @@ Friend Class AU4x8422
     ''''' et concerne des tâches incontournables vérifiées côté client, 
     ''''' notamment la verification de la version d'office installée sur le poste
     ''''' </summary>
-    ''''' <returns>AssignedUnit.ReadyState.EnuReadyState.Ok = Succes
-    ''''' AssignedUnit.ReadyState.EnuReadyState.Restartable = The AU Could be Restarded 
-    ''''' AssignedUnit.ReadyState.EnuReadyState.KO = The AU Can't be Restarded </returns>
-    Public Overrides Function PreInit() As AssignedUnit.ReadyState
+    ''''' <returns>ReadyState.EnuReadyState.Ok = Succes
+    ''''' ReadyState.EnuReadyState.ShowDialogAndStartAgain = The AU Could be Restarded 
+    ''''' ReadyState.EnuReadyState.Ko = The AU Can't be Restarded </returns>
+    Public Overrides Function PreInit() As ReadyState
 
-        Dim oReadyState As AssignedUnit.ReadyState
+        Dim oReadyState As ReadyState
         Dim applicationName As String
         Dim AU101 As My.Component.PreInit.AU101 = Nothing
 
@@ -78,7 +78,7 @@ Friend Class AU4x8422
             oReadyState = My.Component.PreInit.IsValidApplication(Resources)
             ' On a failed application check the method returns before the common tasks run and
             ' before the user's settings are saved.
-            If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return oReadyState
             End If
@@ -117,9 +117,9 @@ Friend Class AU4x8422
     ''''' Sous réserve des tâches définies dans "PreInit", cette routine est ensuite appelée pour effectuer 
     ''''' l'initialisation de l'unité assignée
     ''''' </summary>
-    ''''' <returns>AssignedUnit.ReadyState.EnuReadyState.Ok  = Succes
-    ''''' AssignedUnit.ReadyState.EnuReadyState.Restartable = The AU Could be Restarded 
-    ''''' AssignedUnit.ReadyState.EnuReadyState.KO  = The AU Can't be Restarded </returns>        
+    ''''' <returns>ReadyState.EnuReadyState.Ok  = Succes
+    ''''' ReadyState.EnuReadyState.ShowDialogAndStartAgain = The AU Could be Restarded 
+    ''''' ReadyState.EnuReadyState.Ko  = The AU Can't be Restarded </returns>        
     Public Overrides Function Init() As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
 
         Tools.TraceHelp.DebutTrace(Me.GetType().ToString(), "Init")
@@ -178,9 +178,9 @@ Friend Class AU4x8422
     ''''' Sous réserve des tâches définies dans "PreInit" et "Init", cette routine est appelée pour effectuer
     ''''' d'init après l'initialisation du composant
     ''''' </summary>
-    ''''' <returns>AssignedUnit.ReadyState.EnuReadyState.Ok  = Succes
-    ''''' AssignedUnit.ReadyState.EnuReadyState.Restartable = The AU Could be Restarded 
-    ''''' AssignedUnit.ReadyState.EnuReadyState.KO  = The AU Can't be Restarded </returns>
+    ''''' <returns>ReadyState.EnuReadyState.Ok  = Succes
+    ''''' ReadyState.EnuReadyState.ShowDialogAndStartAgain = The AU Could be Restarded 
+    ''''' ReadyState.EnuReadyState.Ko  = The AU Can't be Restarded </returns>
     Public Overrides Function InitComplete() As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
 
         Dim wb As Microsoft.Office.Interop.Excel.Workbook = Nothing
@@ -254,16 +254,16 @@ Friend Class AU4x8422
     ''''' Cette routine est appelée avant le test de l'unité assignée
     ''''' et concerne des tâches incotournables vérifiées côté client
     ''''' </summary>
-    ''''' <returns>AssignedUnit.ReadyState.EnuReadyState.Ok = Succes
-    ''''' AssignedUnit.ReadyState.EnuReadyState.Restartable = The AU Could be Restarded 
-    ''''' AssignedUnit.ReadyState.EnuReadyState.KO = The AU Can't be Restarded </returns>
-    Public Overrides Function PreTest() As AssignedUnit.ReadyState
+    ''''' <returns>ReadyState.EnuReadyState.Ok = Succes
+    ''''' ReadyState.EnuReadyState.ShowDialogAndStartAgain = The AU Could be Restarded 
+    ''''' ReadyState.EnuReadyState.Ko = The AU Can't be Restarded </returns>
+    Public Overrides Function PreTest() As ReadyState
 
         ' Traiter ici les vérifications avant le début du test
         ' NB: il y a 2 étapes de vérification : le "pretest" puis le "test"
         ' si le "pretest" n'est pas OK, on se contente de mettre une popup explicative au Stagiaire,
         ' par contre si le "test" n'est pas OK, alors on lui met une croix rouge + cette popup
-        Dim oReadyState As AssignedUnit.ReadyState
+        Dim oReadyState As ReadyState
         Dim wbWorkingFile As Microsoft.Office.Interop.Excel.Workbook = Nothing
 
         Tools.TraceHelp.DebutTrace(Me.GetType().ToString(), "PreTest")
@@ -273,7 +273,7 @@ Friend Class AU4x8422
             ' Each check returns the first non-Ok state it meets, so the order of these calls
             ' decides which message the learner sees.
             oReadyState = My.Component.PreTest.CommonTasks(Resources)
-            If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return oReadyState
             End If
@@ -282,63 +282,63 @@ Friend Class AU4x8422
             My.Component.ApplicationManager.Activate()
 
             oReadyState = My.Component.PreTest.IsInEditMode(Resources)
-            If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return oReadyState
             End If
 
             'Activation du classeur de travail
             oReadyState = My.Component.PreTest.GetWorkBook(Resources, wbWorkingFile, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return oReadyState
             End If
 
             'Si le buzy-file est visible
             oReadyState = My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
-            If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return oReadyState
             End If
 
             'Vérifie que le document de travail est bien le fichier actif
             oReadyState = My.Component.PreTest.IsWorkBookActive(Resources, wbWorkingFile)
-            If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return oReadyState
             End If
 
             'Vérifie qu'il y a bien le nombre de feuilles de calcul attendu
             oReadyState = My.Component.PreTest.IsSheetNumberOK(Resources, wbWorkingFile, workbookManager.SheetsCount)
-            If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return oReadyState
             End If
 
             'Vérification que le document de travail comporte bien les feuilles de calcul attendues
             oReadyState = My.Component.PreTest.IsSheetsNameOK(Resources, wbWorkingFile, workbookManager.SheetsNames)
-            If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return oReadyState
             End If
 
             'Vérification que le commentaire est présent
             oReadyState = My.Component.PreTest.IsCommentOK(Resources, wbWorkingFile, workbookManager.CommentCells)
-            If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return oReadyState
             End If
 
             'Vérification que la bulle est présente
             oReadyState = My.Component.PreTest.IsShapeOK(Resources, wbWorkingFile, 1, workbookManager.Shape)
-            If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return oReadyState
             End If
 
             'Vérification que la feuille contenant la zone est présente
             oReadyState = ShapeTextBoxOK(Resources, wbWorkingFile.Sheets(1), workbookManager.Shape(0).Key)
-            If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return oReadyState
             End If
@@ -364,9 +364,9 @@ Friend Class AU4x8422
     ''''' Sous réserve des tâches définies dans "PreInit", "Init" et "PreTest", 
     ''''' cette routine est ensuite appelée pour effectuer le test de l’unité assignée
     ''''' </summary>
-    ''''' <returns>AssignedUnit.ReadyState.EnuReadyState.Ok  = Succes
-    ''''' AssignedUnit.ReadyState.EnuReadyState.Restartable = The AU Could be Restarded 
-    ''''' AssignedUnit.ReadyState.EnuReadyState.KO  = The AU Can't be Restarded </returns>
+    ''''' <returns>ReadyState.EnuReadyState.Ok  = Succes
+    ''''' ReadyState.EnuReadyState.ShowDialogAndStartAgain = The AU Could be Restarded 
+    ''''' ReadyState.EnuReadyState.Ko  = The AU Can't be Restarded </returns>
     Public Overrides Function Test(ByRef [result] As TelbeFen.Mediaplus.Client.Plugin.Interfaces.AssignedUnit.Result) As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
 
         ' traitement de vérification du test
@@ -395,14 +395,14 @@ Friend Class AU4x8422
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_SRF")
                 ' A wrong answer still returns Ok. The outcome is carried only by
                 ' result.Score, which is always 0 or 100.
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
             'Vérification que la zone a subi l'effet 3D attendu
             If shape.ThreeD.PresetCamera <> CType(25, Microsoft.Office.Core.MsoPresetCamera) Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             result.Score = 100
@@ -422,7 +422,7 @@ Friend Class AU4x8422
         End Try
 
         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
-        Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
+        Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -431,32 +431,32 @@ Friend Class AU4x8422
     ''''' (qu’il s’agisse d’une réussite du test ou non). Elle détermine la marche 
     ''''' à suivre (validation simple, erreur, validation avec restart, etc.)
     ''''' </summary>
-    ''''' <returns>AssignedUnit.ReadyState.EnuReadyState.Ok = Succes
-    ''''' AssignedUnit.ReadyState.EnuReadyState.Restartable = The AU Could be Restarded 
-    ''''' AssignedUnit.ReadyState.EnuReadyState.KO = The AU Can't be Restarded </returns>        
+    ''''' <returns>ReadyState.EnuReadyState.Ok = Succes
+    ''''' ReadyState.EnuReadyState.ShowDialogAndStartAgain = The AU Could be Restarded 
+    ''''' ReadyState.EnuReadyState.Ko = The AU Can't be Restarded </returns>        
     Public Overrides Function TestComplete() As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
 
         Tools.TraceHelp.DebutTrace(Me.GetType().ToString(), "TestComplete")
 
         Try
 
-            Dim oReadyState As AssignedUnit.ReadyState
+            Dim oReadyState As ReadyState
 
             '  - si le btnStop a été détecté dans PreTest ou PreInit, 
             '    la méthode effectue un ciblage de la bonne "classe" du plugin 
             '    puis une fermeture silencieuse de l’application hôte 
             '    (sans enregistrement éventuel des données)
             oReadyState = My.Component.TestComplete.CommonTasks(Resources)
-            If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' Only the Restartable case closes the files left open in the folders. Every
                 ' other non-Ok state is returned directly. The original state is returned
                 ' unless the closing itself fails, and this path does not call
                 ' RestoreUserParameters.
-                If oReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Restartable Then
+                If oReadyState.ReadyState = ReadyState.EnuReadyState.ShowDialogAndStartAgain Then
 
                     ' AvoidingNonClosedDocument if the test is in RestartableBackgroundtest
                     oReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                    If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return oReadyState
                     End If
@@ -470,7 +470,7 @@ Friend Class AU4x8422
             ' TestComplete runs the edit-mode check again, so no file is closed while a cell
             ' is still being edited.
             oReadyState = My.Component.PreTest.IsInEditMode(Resources)
-            If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return oReadyState
             End If
@@ -482,7 +482,7 @@ Friend Class AU4x8422
 
             oReadyState = My.Component.TestComplete.CloseOtherFiles(Resources)
 
-            If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return oReadyState
             End If
@@ -493,7 +493,7 @@ Friend Class AU4x8422
 
             oReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
 
-            If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return oReadyState
             End If

@@ -55,7 +55,7 @@ Friend Class AU4x8423
         Try
 
             Dim result As AssignedUnit.ReadyState = My.Component.PreInit.IsValidApplication(MyBase.Resources)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.True Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return result
             End If
@@ -204,7 +204,7 @@ Friend Class AU4x8423
 
             'Test que l'on est sur Excel
             result = My.Component.PreTest.CommonTasks(MyBase.Resources)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.True Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
@@ -213,46 +213,46 @@ Friend Class AU4x8423
 
             'Test que l'on peut éditer
             result = My.Component.PreTest.IsInEditMode(MyBase.Resources)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.True Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
 
             'Test si le classeur étudiant est ouvert
             result = My.Component.PreTest.GetWorkBook(Me.Resources, wkbTest, Me.Paths.WorkingFile(MyBase.Resources, MyBase.Resources.GetStringValue("File_DestinationName_1")), Me.Paths)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.True Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
 
             'Si le classeur est ouvert suite à doubleclique sur un lien erroné , ce dernier est inactif et faux
             result = My.Component.PreTest.IsWorkBookHide(MyBase.Resources, MyBase.Resources.GetStringValue("File_DestinationName_1"))
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.True Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
 
             result = My.Component.PreTest.IsWorkBookActive(Me.Resources, wkbTest)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.True Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
 
             ' The sheet count and names are compared with the values stored in InitComplete.
             result = My.Component.PreTest.IsSheetNumberOK(MyBase.Resources, wkbTest, Me.workbookManager.SheetsCount)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.True Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
 
             result = My.Component.PreTest.IsSheetsNameOK(Me.Resources, wkbTest, Me.workbookManager.SheetsNames)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.True Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
 
             result = My.Component.PreTest.IsCommentOK(Me.Resources, wkbTest, Me.workbookManager.CommentCells)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.True Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
@@ -301,14 +301,14 @@ Friend Class AU4x8423
                 result.Score = 0
                 result.Message = MyBase.Resources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.True)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             If retour > 1 Then
                 result.Score = 0
                 result.Message = MyBase.Resources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.True)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Only reached when exactly one picture was counted, so picture is not Nothing here.
@@ -316,7 +316,7 @@ Friend Class AU4x8423
                 result.Score = 0
                 result.Message = MyBase.Resources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.True)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             result.Score = 100
@@ -339,7 +339,7 @@ Friend Class AU4x8423
 
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
 
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.True)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
     Public Overrides Function TestComplete() As AssignedUnit.ReadyState
@@ -349,13 +349,13 @@ Friend Class AU4x8423
         Try
 
             Dim result As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(MyBase.Resources)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.True Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' Only the False state closes the files in the working and template folders before
                 ' returning. Any other non-True state is returned with the files left open.
-                If result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.False Then
+                If result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim resultClosingFile As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(MyBase.Resources), Me.Paths.TemplateFolder(MyBase.Resources), MyBase.Resources)
-                    If resultClosingFile.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.True Then
+                    If resultClosingFile.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return resultClosingFile
                     End If
@@ -366,7 +366,7 @@ Friend Class AU4x8423
             End If
 
             result = My.Component.PreTest.IsInEditMode(MyBase.Resources)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.True Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return result
             End If
@@ -377,7 +377,7 @@ Friend Class AU4x8423
             My.Component.TestComplete.CloseWorkingFile(MyBase.Resources, 1, True)
 
             result = My.Component.TestComplete.CloseOtherFiles(MyBase.Resources)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.True Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return result
             End If
@@ -387,7 +387,7 @@ Friend Class AU4x8423
             My.Component.TestComplete.RestoreUserParameters(Me.userParameters)
 
             result = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(MyBase.Resources), Me.Paths.TemplateFolder(MyBase.Resources), MyBase.Resources)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.True Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return result
             End If

@@ -74,7 +74,7 @@ Friend Class AU4x8424
             ' When the application is not valid, this returns before any settings are saved or
             ' files are copied.
             lrdResponse = My.Component.PreInit.IsValidApplication(Me.Resources)
-            If lrdResponse.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If lrdResponse.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return lrdResponse
             End If
@@ -249,7 +249,7 @@ Friend Class AU4x8424
 
             Dim lrsResponse As AssignedUnit.ReadyState
             lrsResponse = My.Component.PreTest.CommonTasks(Me.Resources)
-            If lrsResponse.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If lrsResponse.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return lrsResponse
             End If
@@ -259,7 +259,7 @@ Friend Class AU4x8424
             ' The edit mode check comes before any workbook access, because Excel rejects object
             ' model calls while a cell is being edited.
             lrsResponse = My.Component.PreTest.IsInEditMode(Me.Resources)
-            If lrsResponse.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If lrsResponse.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return lrsResponse
             End If
@@ -267,19 +267,19 @@ Friend Class AU4x8424
             ' GetWorkBook fills lwksWorbook by reference, and every check below uses it, so this
             ' call must stay ahead of them.
             lrsResponse = My.Component.PreTest.GetWorkBook(Me.Resources, lwksWorbook, Paths.WorkingFile(Me.Resources, Me.Resources.GetStringvalue("File_DestinationName_1")), Me.Paths)
-            If lrsResponse.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If lrsResponse.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return lrsResponse
             End If
 
             lrsResponse = My.Component.PreTest.IsWorkBookHide(Me.Resources, Me.Resources.GetStringvalue("File_DestinationName_1"))
-            If lrsResponse.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If lrsResponse.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return lrsResponse
             End If
 
             lrsResponse = My.Component.PreTest.IsWorkBookActive(Me.Resources, lwksWorbook)
-            If lrsResponse.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If lrsResponse.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return lrsResponse
             End If
@@ -287,19 +287,19 @@ Friend Class AU4x8424
             ' From here on, the workbook is compared with the baseline from InitComplete, and the
             ' first mismatch stops the test before scoring.
             lrsResponse = My.Component.PreTest.IsSheetNumberOK(Me.Resources, lwksWorbook, workbookManager.SheetsCount)
-            If lrsResponse.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If lrsResponse.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return lrsResponse
             End If
 
             lrsResponse = My.Component.PreTest.IsSheetsNameOK(Me.Resources, lwksWorbook, workbookManager.SheetsNames)
-            If lrsResponse.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If lrsResponse.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return lrsResponse
             End If
 
             lrsResponse = My.Component.PreTest.IsCommentOK(Me.Resources, lwksWorbook, workbookManager.CommentCells)
-            If lrsResponse.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If lrsResponse.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return lrsResponse
             End If
@@ -307,7 +307,7 @@ Friend Class AU4x8424
             ' The 1 is the sheet index and must match Sheets(1) where the picture name was
             ' recorded in InitComplete.
             lrsResponse = My.Component.PreTest.IsShapeOK(Me.Resources, lwksWorbook, 1, workbookManager.Shape)
-            If lrsResponse.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If lrsResponse.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return lrsResponse
             End If
@@ -349,7 +349,7 @@ Friend Class AU4x8424
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
                 ' A picture that is not grayscale is a wrong answer, not an error, so the state is
                 ' still Ready with score 0.
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.Ok)
             End If
 
             ' This is reached only when the picture is grayscale.
@@ -372,7 +372,7 @@ Friend Class AU4x8424
 
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
 
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.Ok)
 
     End Function
     ' ----------------------------------------------------------------------
@@ -386,15 +386,15 @@ Friend Class AU4x8424
 
             Dim lrsResponse As AssignedUnit.ReadyState
             lrsResponse = My.Component.TestComplete.CommonTasks(Resources)
-            If lrsResponse.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If lrsResponse.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 'If we were able to get information about user mode,
                 '    it is mandatory to close all documents in the program folders
-                If lrsResponse.ReadyState = AssignedUnit.ReadyState.enuReadyState.NotReady Then
+                If lrsResponse.ReadyState = AssignedUnit.ReadyState.enuReadyState.Ko Then
                     Dim lrsCloseResponse As AssignedUnit.ReadyState
                     ' Files are closed only when the state is NotReady; any other non-ready state
                     ' returns without closing.
                     lrsCloseResponse = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If lrsCloseResponse.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ready Then
+                    If lrsCloseResponse.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return lrsCloseResponse
                     End If
@@ -404,7 +404,7 @@ Friend Class AU4x8424
             End If
 
             lrsResponse = My.Component.PreTest.IsInEditMode(Me.Resources)
-            If lrsResponse.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If lrsResponse.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return lrsResponse
             End If
@@ -414,7 +414,7 @@ Friend Class AU4x8424
             My.Component.TestComplete.CloseWorkingFile(Me.Resources, 1, True)
 
             lrsResponse = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If lrsResponse.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If lrsResponse.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return lrsResponse
             End If
@@ -424,7 +424,7 @@ Friend Class AU4x8424
             My.Component.TestComplete.RestoreUserParameters(userParameters)
 
             lrsResponse = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-            If lrsResponse.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If lrsResponse.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return lrsResponse
             End If

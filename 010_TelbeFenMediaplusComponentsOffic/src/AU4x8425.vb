@@ -81,7 +81,7 @@ Friend Class AU4x8425
             Dim ocReadyState As AssignedUnit.ReadyState = My.Component.PreInit.IsValidApplication(Me.Resources)
             ' When the application is not valid, the method returns before CommonTasks and before
             ' the user parameters are saved, so userParameters stays unset.
-            If ocReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ocReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return ocReadyState
             End If
@@ -124,7 +124,7 @@ Friend Class AU4x8425
             'Copy Template to Source Folder
             Dim ofiFolder As New PluginComponent.FolderInfos
             ofiFolder.SourceFolder = Paths.SourceFilePath
-            ofiFolder.DestinationFolder = Paths.GetPath(Resources)
+            ofiFolder.DestinationFolder = Paths.WorkingFolder(Resources)
 
             ' File_DestinationName_1 is also used to open the workbook here and to locate it in
             ' PreTest. Changing one of these without the others breaks both lookups.
@@ -149,7 +149,7 @@ Friend Class AU4x8425
 
 
             ' Finalisation recuperations des chemins 
-            My.Component.Init.FinalTasks(Paths.GetPath(Resources))
+            My.Component.Init.FinalTasks(Paths.WorkingFolder(Resources))
         Catch ex1 As WindowsApplicationException
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Init")
             Throw
@@ -248,7 +248,7 @@ Friend Class AU4x8425
         Try
             ' DO NOT MODIFY BEGIN
             ocReadyState = My.Component.PreTest.CommonTasks(Resources)
-            If ocReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ocReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ocReadyState
             End If
@@ -257,56 +257,56 @@ Friend Class AU4x8425
 
             ' Verify Edit Mode
             ocReadyState = My.Component.PreTest.IsInEditMode(Resources)
-            If ocReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ocReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ocReadyState
             End If
 
             ' Get Workbook Instance
             ocReadyState = My.Component.PreTest.GetWorkBook(Resources, oWB, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If ocReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ocReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ocReadyState
             End If
 
             ' Verify Hide Window
             ocReadyState = My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
-            If ocReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ocReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ocReadyState
             End If
 
             ' Active Workbook
             ocReadyState = My.Component.PreTest.IsWorkBookActive(Resources, oWB)
-            If ocReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ocReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ocReadyState
             End If
 
             ' Verify Sheets count
             ocReadyState = My.Component.PreTest.IsSheetNumberOK(Resources, oWB, workbookManager.SheetsCount)
-            If ocReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ocReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ocReadyState
             End If
 
             ' Verify Sheet names
             ocReadyState = My.Component.PreTest.IsSheetsNameOK(Resources, oWB, workbookManager.SheetsNames)
-            If ocReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ocReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ocReadyState
             End If
 
             ' Verify Comments
             ocReadyState = My.Component.PreTest.IsCommentOK(Resources, oWB, workbookManager.CommentCells)
-            If ocReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ocReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ocReadyState
             End If
 
             ' Verify Shape
             ocReadyState = My.Component.PreTest.IsShapeOK(Me.Resources, oWB, 1, workbookManager.Shape)
-            If ocReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ocReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ocReadyState
             End If
@@ -351,7 +351,7 @@ Friend Class AU4x8425
             result.Message = Resources.GetStringValue("Html_Response_SRF")
 
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-            Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+            Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
 Ok:
             ' Reached only through the GoTo when the rotation matches.
@@ -372,7 +372,7 @@ Ok:
         End Try
 
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -383,12 +383,12 @@ Ok:
 
             ' DO NOT MODIFY BEGIN
             Dim result As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Resources)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only AbortOk closes the files in the working and template folders before
                 ' returning. Every other state that is not Ready is returned unchanged.
-                If result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.AbortOk Then
-                    Dim ocReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.GetPath(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If ocReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                If result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                    Dim ocReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
+                    If ocReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return ocReadyState
                     End If
@@ -399,7 +399,7 @@ Ok:
 
             ' Verify Edit Mode
             result = My.Component.PreTest.IsInEditMode(Resources)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return result
             End If
@@ -409,7 +409,7 @@ Ok:
 
             ' Ferme les autres fichiers
             result = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return result
             End If
@@ -418,8 +418,8 @@ Ok:
             My.Component.TestComplete.RestoreUserParameters(Me.userParameters)
 
             ' A mettre obligatoirement pour chaque AU car sinon cela pose des problemes pour sauvegarder le package
-            result = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.GetPath(Resources), Paths.TemplateFolder(Resources), Me.Resources)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            result = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Me.Resources)
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return result
 

@@ -72,7 +72,7 @@ Friend Class AU4x8426
             Dim abc As AssignedUnit.ReadyState
             ' verification que c'est la bonne application
             abc = My.Component.PreInit.IsValidApplication(Me.Resources)
-            If abc.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If abc.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return abc
             End If
@@ -111,7 +111,7 @@ Friend Class AU4x8426
 
             Dim objTempFolderInfos As Base.Component.FolderInfos
             objTempFolderInfos = New Base.Component.FolderInfos With {.SourceFolder = Paths.SourceFilePath, _
-                                                                      .DestinationFolder = Paths.Item(Me.Resources)}
+                                                                      .DestinationFolder = Paths.WorkingFolder(Me.Resources)}
 
             objFileInfos = New Base.Component.FileInfos(Resources.GetStringValue("File_SourceName_1"), _
                                                              Resources.GetStringValue("File_DestinationName_1"))
@@ -133,7 +133,7 @@ Friend Class AU4x8426
             End If
 
             ' FinalTasks gets the same destination folder that the file was copied into.
-            My.Component.Init.FinalTasks(Paths.Item(Me.Resources))
+            My.Component.Init.FinalTasks(Paths.WorkingFolder(Me.Resources))
         Catch objWindowsApplicationException As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString(), "Init")
             Throw
@@ -244,7 +244,7 @@ Friend Class AU4x8426
         Try
             ' Common tasks
             objReadyState = My.Component.PreTest.CommonTasks(Resources)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return objReadyState
             End If
@@ -255,46 +255,46 @@ Friend Class AU4x8426
             ' Les test 
 
             objReadyState = My.Component.PreTest.IsInEditMode(Resources)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return objReadyState
             End If
 
             objReadyState = My.Component.PreTest.GetWorkBook(Resources, objWorkBook, Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return objReadyState
             End If
             objReadyState = My.Component.PreTest.IsWorkBookHide(Resources, Me.Resources.GetStringValue("File_DestinationName_1"))
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return objReadyState
             End If
             objReadyState = My.Component.PreTest.IsWorkBookActive(Resources, objWorkBook)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return objReadyState
             End If
             ' This compares against the sheet count captured in InitComplete.
             objReadyState = My.Component.PreTest.IsSheetNumberOK(Resources, objWorkBook, workbookManager.SheetsCount)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return objReadyState
             End If
             objReadyState = My.Component.PreTest.IsSheetsNameOK(Resources, objWorkBook, workbookManager.SheetsNames)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return objReadyState
             End If
 
             objReadyState = My.Component.PreTest.IsCommentOK(Resources, objWorkBook, workbookManager.CommentCells)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return objReadyState
             End If
 
             objReadyState = My.Component.PreTest.IsShapeOK(Resources, objWorkBook, 1, workbookManager.Shape)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return objReadyState
             End If
@@ -347,7 +347,7 @@ Friend Class AU4x8426
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_B")
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.ReadyOk)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             ' In Excel a higher ZOrderPosition means the shape is nearer the front. For example,
             ' picture 1 and text box 2 passes, while text box 1 and picture 2 gets response SRF.
@@ -356,7 +356,7 @@ Friend Class AU4x8426
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_SRF")
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.ReadyOk)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             result.Score = 100
@@ -377,7 +377,7 @@ Friend Class AU4x8426
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Ok")
-        Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.ReadyOk)
+        Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -398,11 +398,11 @@ Friend Class AU4x8426
             abc = My.Component.TestComplete.CommonTasks(Resources)
             ' Only a ReadyNotOk state also closes the files in the working and template folders
             ' before returning. Any other non-OK state is returned without closing anything.
-            If abc.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
-                If abc.ReadyState = AssignedUnit.ReadyState.EnuReadyState.ReadyNotOk Then
+            If abc.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If abc.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim noCopy As AssignedUnit.ReadyState
-                    noCopy = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.Item(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)
-                    If noCopy.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+                    noCopy = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)
+                    If noCopy.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                         Return noCopy
                     End If
@@ -415,7 +415,7 @@ Friend Class AU4x8426
 
             'vérifie le parametrage de l'utilisateur
             abc = My.Component.PreTest.IsInEditMode(Resources)
-            If abc.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If abc.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return abc
             End If
@@ -426,7 +426,7 @@ Friend Class AU4x8426
 
             ' Fermeture des autres fichier ouverts dans l'application
             abc = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If abc.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If abc.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return abc
             End If
@@ -436,8 +436,8 @@ Friend Class AU4x8426
 
             ' Save all work sheets
             ' Close all other work sheets
-            abc = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.Item(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)
-            If abc.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            abc = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)
+            If abc.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return abc
             End If

@@ -52,13 +52,13 @@ Class AU4x8501
       ' On any non-Ready state the method returns at once, so the user parameters are not saved
       ' on that path.
       state = My.Component.PreInit.IsValidApplication(Me.Resources)
-      If state.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If state.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
         Return state
       End If
 
       Dim processName As String = Resources.ApplicationProcessName
-      Dim au101Info As TelbeFen.Mediaplus.Components.Office.V2016.Excel.My.Component.PreInit.AU101
+      Dim au101Info As TelbeFen.Mediaplus.Components.Office.V2016.Excel.AssignedUnits.My.Component.PreInit.AU101
       au101Info = Nothing
       My.Component.PreInit.CommonTasks(processName, au101Info)
       Me.savedUserParameters = My.Component.PreInit.SaveUserParameters
@@ -182,7 +182,7 @@ Class AU4x8501
 
     Try
       state = My.Component.PreTest.CommonTasks(Me.Resources)
-      If state.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If state.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return state
       End If
@@ -190,7 +190,7 @@ Class AU4x8501
       My.Component.ApplicationManager.Activate()
 
       state = My.Component.PreTest.IsInEditMode(Resources)
-      If state.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If state.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return state
       End If
@@ -200,7 +200,7 @@ Class AU4x8501
       state = My.Component.PreTest.GetWorkBook(Me.Resources, workBook, Paths.WorkingFile(Me.Resources, _
                                                                                          Me.Resources.GetStringValue("File_DestinationName_1")), _
                                                Paths)
-      If state.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If state.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return state
       End If
@@ -208,13 +208,13 @@ Class AU4x8501
       state = My.Component.PreTest.IsWorkBookHide(Me.Resources, _
                                                   Resources.GetStringValue("File_DestinationName_1") _
                                                   )
-      If state.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If state.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return state
       End If
 
       state = My.Component.PreTest.IsWorkBookActive(Me.Resources, workBook)
-      If state.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If state.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return state
       End If
@@ -222,19 +222,19 @@ Class AU4x8501
       ' Compares against values recorded in InitComplete, so these checks only hold if
       ' InitComplete ran on this instance.
       state = My.Component.PreTest.IsSheetNumberOK(Me.Resources, workBook, bookManager.SheetsCount)
-      If state.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If state.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return state
       End If
 
       state = My.Component.PreTest.IsSheetsNameOK(Me.Resources, workBook, bookManager.SheetsNames)
-      If state.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If state.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return state
       End If
 
       state = My.Component.PreTest.IsCommentOK(Me.Resources, workBook, bookManager.CommentCells)
-      If state.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If state.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return state
       End If
@@ -283,7 +283,7 @@ Class AU4x8501
         result.Score = 0
         result.Message = Resources.GetStringValue("Html_Response_SRF")
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-        Return New ReadyState(ReadyState.EnuReadyState.Ready)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
       End If
 
       ' Error values are caught before the text comparisons so they get their own message.
@@ -292,7 +292,7 @@ Class AU4x8501
         result.Score = 0
         result.Message = Resources.GetStringValue("Html_Response_B")
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-        Return New ReadyState(ReadyState.EnuReadyState.Ready)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
       End If
 
       ' A capital letter O as the first character, not the digit zero, gives message C.
@@ -301,7 +301,7 @@ Class AU4x8501
         result.Score = 0
         result.Message = Resources.GetStringValue("Html_Response_C")
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-        Return New ReadyState(ReadyState.EnuReadyState.Ready)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
       End If
 
       ' The literal minus its first character is "9854895". A cell holding the plain number
@@ -312,7 +312,7 @@ Class AU4x8501
         result.Score = 0
         result.Message = Resources.GetStringValue("Html_Response_D")
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
-        Return New ReadyState(ReadyState.EnuReadyState.Ready)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
       ElseIf "09854895" <> commentRange.Value.ToString() Then
 
         ' Any value other than the exact eight-character string gets message E, including one
@@ -320,7 +320,7 @@ Class AU4x8501
         result.Score = 0
         result.Message = Resources.GetStringValue("Html_Response_E")
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_E")
-        Return New ReadyState(ReadyState.EnuReadyState.Ready)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
       End If
 
       ' Only the exact string "09854895" reaches here. Scoring is all or nothing: 0 or 100.
@@ -342,7 +342,7 @@ Class AU4x8501
     End Try
 
     TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-    Return New ReadyState(ReadyState.EnuReadyState.Ready)
+    Return New ReadyState(ReadyState.EnuReadyState.Ok)
   End Function
 
   Public Overrides Function TestComplete() As ReadyState
@@ -352,14 +352,14 @@ Class AU4x8501
 
     Try
       state = My.Component.TestComplete.CommonTasks(Me.Resources)
-      If state.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If state.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
         ' On Stop, the exercise workbooks are still closed before the state is returned. Any
         ' other non-Ready state returns without closing them.
-        If state.ReadyState = Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Stop Then
+        If state.ReadyState = Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
           'Fermeture de tous les classeurs ouverts
           'On regarde si des classeurs dans le dossier d'origine n'ont pas été fermés
           Dim readyStateCloseAllFilesInJalralorFolders = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)
-          If readyStateCloseAllFilesInJalralorFolders.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+          If readyStateCloseAllFilesInJalralorFolders.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Return readyStateCloseAllFilesInJalralorFolders
           End If
@@ -370,7 +370,7 @@ Class AU4x8501
 
       ' Closing is skipped while a cell is being edited, and the state is returned instead.
       state = My.Component.PreTest.IsInEditMode(Me.Resources)
-      If state.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If state.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return state
       End If
@@ -382,7 +382,7 @@ Class AU4x8501
       state = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
       ' Parameters are restored only after the working file and the other workbooks close. An
       ' early return here skips the restore.
-      If state.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If state.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return state
       End If
@@ -393,7 +393,7 @@ Class AU4x8501
       'Fermeture de tous les classeurs ouverts
       'On regarde si des classeurs dans le dossier d'origine n'ont pas été fermés
       state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)
-      If state.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If state.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return state
       End If

@@ -131,7 +131,7 @@ Friend Class AU4x8502
             'La liste des fichiers du dossier source est copiée dans le dossier destination
             'Cette liste doit obligatoirement comporter le fichier de la question 
             Dim folderInfosLst As New Plugin.Base.Component.FolderInfos() With {.SourceFolder = Paths.SourceFilePath, _
-                                                                                .DestinationFolder = Paths.Item(Resources)}
+                                                                                .DestinationFolder = Paths.WorkingFolder(Resources)}
             ' Les fichiers pouvant être modifiés par l'édité sont copiés dans le dossier de destination
             fileInfoLst = New Plugin.Base.Component.FileInfos(Resources.GetStringValue("File_SourceName_1"), _
                                                               Resources.GetStringValue("File_DestinationName_1"))
@@ -149,7 +149,7 @@ Friend Class AU4x8502
             End If
 
             ' effectue les dernières tâches de l'initialisation
-            My.Component.Init.FinalTasks(Paths.Item(Resources))
+            My.Component.Init.FinalTasks(Paths.WorkingFolder(Resources))
 
         Catch ex As Common.Exceptions.WindowsApplicationException
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, methodName)
@@ -461,8 +461,8 @@ Friend Class AU4x8502
                 ' A NotSet state from CommonTasks still closes the files in the working and
                 ' template folders before returning; a failure there is returned instead. Any
                 ' other non-Ok state returns without closing anything.
-                If readyState.ReadyState = Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.NotSet Then
-                    Dim closeState As Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.Item(Resources), Paths.TemplateFolder(Resources), Resources)
+                If readyState.ReadyState = Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                    Dim closeState As Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
                     If closeState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString, methodName)
                         Return closeState
@@ -503,7 +503,7 @@ Friend Class AU4x8502
             ' Rétablie les paramètres utilisateur
             My.Component.TestComplete.RestoreUserParameters(userParameters)
 
-            readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.Item(Resources), Paths.TemplateFolder(Resources), Resources)
+            readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
             If readyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, methodName)
                 Return readyState

@@ -84,7 +84,7 @@ Friend Class AU4x8503
             ' A non-Yes state is returned as is, so the caller sees why the application was
             ' refused and MyBase.PreInit is not called.
             state = My.Component.PreInit.IsValidApplication(Resources)
-            If state.ReadyState <> ReadyState.EnuReadyState.Yes Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return state
             End If
@@ -264,7 +264,7 @@ Friend Class AU4x8503
             'check that auxiliar process are in the proper states
             rState = My.Component.PreTest.CommonTasks(Resources)
 
-            If rState.ReadyState <> ReadyState.EnuReadyState.Yes Then
+            If rState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rState
             End If
@@ -274,7 +274,7 @@ Friend Class AU4x8503
 
             'Check if editing mode is active. Cancel if not
             rState = My.Component.PreTest.IsInEditMode(Resources)
-            If rState.ReadyState <> ReadyState.EnuReadyState.Yes Then
+            If rState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rState
             End If
@@ -282,33 +282,33 @@ Friend Class AU4x8503
             'Check if the workBook belongs to  Component.Paths 
             rState = My.Component.PreTest.GetWorkBook(Resources, xlWkb, _
                 Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If rState.ReadyState <> ReadyState.EnuReadyState.Yes Then
+            If rState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rState
             End If
 
             'Check if the workBook is hidden
             rState = My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
-            If rState.ReadyState <> ReadyState.EnuReadyState.Yes Then
+            If rState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rState
             End If
 
             'check the workBook is the active book
             rState = My.Component.PreTest.IsWorkBookActive(Resources, xlWkb)
-            If rState.ReadyState <> ReadyState.EnuReadyState.Yes Then
+            If rState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rState
             End If
 
             'Check the workbook sheets count is ok
             rState = My.Component.PreTest.IsSheetNumberOK(Resources, xlWkb, workbookManager.SheetsCount)
-            If rState.ReadyState <> ReadyState.EnuReadyState.Yes Then
+            If rState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rState
             End If
             rState = My.Component.PreTest.IsSheetsNameOK(Resources, xlWkb, workbookManager.SheetsNames)
-            If rState.ReadyState <> ReadyState.EnuReadyState.Yes Then
+            If rState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rState
             End If
@@ -316,14 +316,14 @@ Friend Class AU4x8503
 
             ''check the comments ok
             rState = My.Component.PreTest.IsCommentOK(Resources, xlWkb, workbookManager.CommentCells)
-            If rState.ReadyState <> ReadyState.EnuReadyState.Yes Then
+            If rState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rState
             End If
 
             'check if celles are edited
             rState = My.Component.PreTest.HasModifiedCells(Of String, String)(Resources, CType(xlWkb.Sheets.Item(1), Worksheet), workbookManager.CellsReferenceText, My.Component.PreTest.ValueType.TEXT)
-            If rState.ReadyState <> ReadyState.EnuReadyState.Yes Then
+            If rState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rState
             End If
@@ -374,14 +374,14 @@ Friend Class AU4x8503
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
                 ' Every verdict returns Yes. The phase itself completed, and the grade travels
                 ' only in result.Score and result.Message.
-                Return New ReadyState(ReadyState.EnuReadyState.Yes)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             If commonTools.IsXLCVErr(xlRange) Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New ReadyState(ReadyState.EnuReadyState.Yes)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
             'récupéartion de l'expression attendue
             Dim ressourceExpression As String = commonTools.SimplifiedSigns(xlRange.Formula.ToString)
@@ -396,7 +396,7 @@ Friend Class AU4x8503
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New ReadyState(ReadyState.EnuReadyState.Yes)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             'Preparation of the range argument of the function
@@ -449,7 +449,7 @@ Friend Class AU4x8503
                     result.Score = 0
                     result.Message = Resources.GetStringValue("Html_Response_D")
                     TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
-                    Return New ReadyState(ReadyState.EnuReadyState.Yes)
+                    Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
                 End If
 
@@ -464,7 +464,7 @@ Friend Class AU4x8503
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_E")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_E")
-                Return New ReadyState(ReadyState.EnuReadyState.Yes)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             'test the number of arguments
@@ -478,7 +478,7 @@ Friend Class AU4x8503
                             result.Score = 0
                             result.Message = Resources.GetStringValue("Html_Response_E")
                             TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_E")
-                            Return New ReadyState(ReadyState.EnuReadyState.Yes)
+                            Return New ReadyState(ReadyState.EnuReadyState.Ok)
                         End If
                     Next
                 Next
@@ -544,13 +544,13 @@ Friend Class AU4x8503
                     result.Score = 0
                     result.Message = Resources.GetStringValue("Html_Response_E")
                     TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_E")
-                    Return New ReadyState(ReadyState.EnuReadyState.Yes)
+                    Return New ReadyState(ReadyState.EnuReadyState.Ok)
                 End If
             Else
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_E")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_E")
-                Return New ReadyState(ReadyState.EnuReadyState.Yes)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' The whole cell must be exactly "=" followed by the average call. Anything before or
@@ -559,7 +559,7 @@ Friend Class AU4x8503
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_E")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_E")
-                Return New ReadyState(ReadyState.EnuReadyState.Yes)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
             Else
                 result.Score = 100
@@ -581,7 +581,7 @@ Friend Class AU4x8503
 
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New ReadyState(ReadyState.EnuReadyState.Yes)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
     End Function
     ''' <summary>
     ''' Realiser les opérations de manipulation après le jugement du test
@@ -595,13 +595,13 @@ Friend Class AU4x8503
             'check auxiliar process that are well configured 
             'Component.Paths used to referance files that are opened
             Dim rState As ReadyState = My.Component.TestComplete.CommonTasks(Resources)
-            If rState.ReadyState <> ReadyState.EnuReadyState.Yes Then
-                If rState.ReadyState = ReadyState.EnuReadyState.No Then
+            If rState.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                If rState.ReadyState = ReadyState.EnuReadyState.Ko Then
                     ' On a No state, the files in the working and template folders are closed
                     ' before the original state is returned. A failed close takes precedence and
                     ' its state is returned instead.
                     Dim closeState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If closeState.ReadyState <> ReadyState.EnuReadyState.Yes Then
+                    If closeState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return closeState
                     End If
@@ -613,7 +613,7 @@ Friend Class AU4x8503
 
             'check if the process is in the edit state
             rState = My.Component.PreTest.IsInEditMode(Resources)
-            If rState.ReadyState <> ReadyState.EnuReadyState.Yes Then
+            If rState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return rState
             End If
@@ -626,7 +626,7 @@ Friend Class AU4x8503
             '-----------------------------------------
             rState = My.Component.TestComplete.CloseOtherFiles(Resources)
 
-            If rState.ReadyState <> ReadyState.EnuReadyState.Yes Then
+            If rState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return rState
             End If
@@ -636,7 +636,7 @@ Friend Class AU4x8503
 
             'close all files in Jalralor folders
             rState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-            If rState.ReadyState <> ReadyState.EnuReadyState.Yes Then
+            If rState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return rState
             End If

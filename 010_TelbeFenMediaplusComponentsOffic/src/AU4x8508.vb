@@ -81,7 +81,7 @@ Friend Class AU4x8508
             Dim Ret As ReadyState = My.Component.PreInit.IsValidApplication(Resources)
             ' An early return here skips SaveUserParameters and MyBase.PreInit, so
             ' userParameters stays Nothing.
-            If Ret.ReadyState <> ReadyState.EnuReadyState.YES Then
+            If Ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return Ret
             End If
@@ -246,7 +246,7 @@ Friend Class AU4x8508
 
             ' Traitements Communs
             Dim Ret As ReadyState = My.Component.PreTest.CommonTasks(Resources)
-            If Ret.ReadyState <> ReadyState.EnuReadyState.YES Then
+            If Ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return Ret
             End If
@@ -256,7 +256,7 @@ Friend Class AU4x8508
 
             ' Test si le document est en frappe directe
             Ret = My.Component.PreTest.IsInEditMode(Resources)
-            If Ret.ReadyState <> ReadyState.EnuReadyState.YES Then
+            If Ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return Ret
             End If
@@ -264,7 +264,7 @@ Friend Class AU4x8508
             ' Récupère le fichier à capturer
             Ret = My.Component.PreTest.GetWorkBook(Resources, workBook, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
             ' workBook is used below only when GetWorkBook returns YES.
-            If Ret.ReadyState <> ReadyState.EnuReadyState.YES Then
+            If Ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return Ret
             End If
@@ -280,7 +280,7 @@ Friend Class AU4x8508
                         customMessage.Title = Resources.GetStringValue("MessageBox_Title_Warning")
                         customMessage.Buttons = Windows.Forms.MessageBoxButtons.OK
                         customMessage.Icon = Windows.Forms.MessageBoxIcon.Exclamation
-                        Ret = New ReadyState(ReadyState.EnuReadyState.NO, customMessage)
+                        Ret = New ReadyState(ReadyState.EnuReadyState.Ko, customMessage)
                         Return Ret
                     End If
                 Next kvp
@@ -288,42 +288,42 @@ Friend Class AU4x8508
 
             ' Test si le document est masqué    
             Ret = My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
-            If Ret.ReadyState <> ReadyState.EnuReadyState.YES Then
+            If Ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return Ret
             End If
 
             ' Test si le document est actif
             Ret = My.Component.PreTest.IsWorkBookActive(Resources, workBook)
-            If Ret.ReadyState <> ReadyState.EnuReadyState.YES Then
+            If Ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return Ret
             End If
 
             ' Teste si le nombre de feuilles est conserve
             Ret = My.Component.PreTest.IsSheetNumberOK(Resources, workBook, workbookManager.SheetsCount)
-            If Ret.ReadyState <> ReadyState.EnuReadyState.YES Then
+            If Ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return Ret
             End If
 
             ' Teste si les noms des feuilles sont conserves
             Ret = My.Component.PreTest.IsSheetsNameOK(Resources, workBook, workbookManager.SheetsNames)
-            If Ret.ReadyState <> ReadyState.EnuReadyState.YES Then
+            If Ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return Ret
             End If
 
             ' Test si le texte du commentaire est conserve 
             Ret = My.Component.PreTest.IsCommentOK(Resources, workBook, workbookManager.CommentCells)
-            If Ret.ReadyState <> ReadyState.EnuReadyState.YES Then
+            If Ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return Ret
             End If
 
             ' Teste si les cellules ont ete modifiees
             Ret = My.Component.PreTest.HasModifiedCells(Resources, workBook.Sheets(1), workbookManager.CellsReferenceValue, My.Component.PreTest.ValueType.NUMERIC)
-            If Ret.ReadyState <> ReadyState.EnuReadyState.YES Then
+            If Ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return Ret
             End If
@@ -358,7 +358,7 @@ Friend Class AU4x8508
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New ReadyState(ReadyState.EnuReadyState.YES)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' The expected address is the first recorded sheet name in single quotes followed
@@ -368,7 +368,7 @@ Friend Class AU4x8508
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New ReadyState(ReadyState.EnuReadyState.YES)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             Dim formatSC As CultureInfo = New CultureInfo(My.Component.ApplicationManager.InitialCultureInfo.LCID, True)
@@ -379,7 +379,7 @@ Friend Class AU4x8508
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New ReadyState(ReadyState.EnuReadyState.YES)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' Modifiez ici la réponse en cas de succès du test
@@ -403,7 +403,7 @@ Friend Class AU4x8508
 
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
 
-        Return New ReadyState(ReadyState.EnuReadyState.YES)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As AssignedUnit.ReadyState 'IExpert AssignedUnitModel
@@ -418,12 +418,12 @@ Friend Class AU4x8508
 
             ' Tâches communes du testComplete
             Dim Ret As ReadyState = My.Component.TestComplete.CommonTasks(Resources)
-            If Ret.ReadyState <> ReadyState.EnuReadyState.YES Then
+            If Ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' Only on KO_WITH_MESSAGE are the exercise files closed before returning. If
                 ' that closing fails, its own state is returned instead of Ret.
-                If Ret.ReadyState = ReadyState.EnuReadyState.KO_WITH_MESSAGE Then
+                If Ret.ReadyState = ReadyState.EnuReadyState.Ko Then
                     Dim RetAux As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If RetAux.ReadyState <> ReadyState.EnuReadyState.YES Then
+                    If RetAux.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return RetAux
                     End If
@@ -434,7 +434,7 @@ Friend Class AU4x8508
 
             ' Il faut eviter de fermer les fichiers de frappe directe
             Ret = My.Component.PreTest.IsInEditMode(Resources)
-            If Ret.ReadyState <> ReadyState.EnuReadyState.YES Then
+            If Ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return Ret
             End If
@@ -445,7 +445,7 @@ Friend Class AU4x8508
             ' Fermeture des classeurs annexes
             Ret = My.Component.TestComplete.CloseOtherFiles(Resources)
 
-            If Ret.ReadyState <> ReadyState.EnuReadyState.YES Then
+            If Ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return Ret
             End If
@@ -455,7 +455,7 @@ Friend Class AU4x8508
 
             ' Fermeture de tous les fichiers Jalralor
             Ret = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-            If Ret.ReadyState <> ReadyState.EnuReadyState.YES Then
+            If Ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return Ret
             End If

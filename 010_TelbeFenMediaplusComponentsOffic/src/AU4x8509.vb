@@ -46,7 +46,7 @@ Friend Class AU4x8509
             ' If the application check fails, this returns before CommonTasks and before user
             ' parameters are saved.
             retour = My.Component.PreInit.IsValidApplication(Resources)
-            If retour.ReadyState <> jalralorMediaplusClientWinComponent.AssignedUnit.ReadyState.EnuReadyState.Valid Then
+            If retour.ReadyState <> jalralorMediaplusClientWinComponent.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return retour
             End If
@@ -169,7 +169,7 @@ Friend Class AU4x8509
             Dim retour As jalralorMediaplusClientWinComponent.AssignedUnit.ReadyState
 
             retour = My.Component.PreTest.CommonTasks(Resources)
-            If retour.ReadyState <> jalralorMediaplusClientWinComponent.AssignedUnit.ReadyState.EnuReadyState.Valid Then
+            If retour.ReadyState <> jalralorMediaplusClientWinComponent.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return retour
             End If
@@ -177,7 +177,7 @@ Friend Class AU4x8509
             My.Component.ApplicationManager.Activate()
 
             retour = My.Component.PreTest.IsInEditMode(Resources)
-            If retour.ReadyState <> jalralorMediaplusClientWinComponent.AssignedUnit.ReadyState.EnuReadyState.Valid Then
+            If retour.ReadyState <> jalralorMediaplusClientWinComponent.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return retour
             End If
@@ -185,37 +185,37 @@ Friend Class AU4x8509
             ' The workbook is looked up by the working-file path built from the same resource
             ' name used when copying in Init.
             retour = My.Component.PreTest.GetWorkBook(Resources, oWorkBook, Paths.workingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If retour.ReadyState <> jalralorMediaplusClientWinComponent.AssignedUnit.ReadyState.EnuReadyState.Valid Then
+            If retour.ReadyState <> jalralorMediaplusClientWinComponent.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return retour
             End If
 
             retour = My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
-            If retour.ReadyState <> jalralorMediaplusClientWinComponent.AssignedUnit.ReadyState.EnuReadyState.Valid Then
+            If retour.ReadyState <> jalralorMediaplusClientWinComponent.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return retour
             End If
 
             retour = My.Component.PreTest.IsWorkBookActive(Resources, oWorkBook)
-            If retour.ReadyState <> jalralorMediaplusClientWinComponent.AssignedUnit.ReadyState.EnuReadyState.Valid Then
+            If retour.ReadyState <> jalralorMediaplusClientWinComponent.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return retour
             End If
 
             retour = My.Component.PreTest.IsSheetNumberOK(Resources, oWorkBook, workbookManager.SheetsCount)
-            If retour.ReadyState <> jalralorMediaplusClientWinComponent.AssignedUnit.ReadyState.EnuReadyState.Valid Then
+            If retour.ReadyState <> jalralorMediaplusClientWinComponent.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return retour
             End If
 
             retour = My.Component.PreTest.IsSheetsNameOK(Resources, oWorkBook, workbookManager.SheetsNames)
-            If retour.ReadyState <> jalralorMediaplusClientWinComponent.AssignedUnit.ReadyState.EnuReadyState.Valid Then
+            If retour.ReadyState <> jalralorMediaplusClientWinComponent.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return retour
             End If
 
             retour = My.Component.PreTest.IsCommentOK(Resources, oWorkBook, workbookManager.CommentCells)
-            If retour.ReadyState <> jalralorMediaplusClientWinComponent.AssignedUnit.ReadyState.EnuReadyState.Valid Then
+            If retour.ReadyState <> jalralorMediaplusClientWinComponent.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return retour
             End If
@@ -256,7 +256,7 @@ Friend Class AU4x8509
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New jalralorMediaplusClientWinComponent.AssignedUnit.ReadyState(jalralorMediaplusClientWinComponent.AssignedUnit.ReadyState.EnuReadyState.Valid)
+                Return New jalralorMediaplusClientWinComponent.AssignedUnit.ReadyState(jalralorMediaplusClientWinComponent.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'vérif nombre de cellules observées
@@ -264,12 +264,12 @@ Friend Class AU4x8509
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_A")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return New jalralorMediaplusClientWinComponent.AssignedUnit.ReadyState(jalralorMediaplusClientWinComponent.AssignedUnit.ReadyState.EnuReadyState.Valid)
+                Return New jalralorMediaplusClientWinComponent.AssignedUnit.ReadyState(jalralorMediaplusClientWinComponent.AssignedUnit.ReadyState.EnuReadyState.Ok)
             ElseIf My.Component.ApplicationManager.Application.Watches.Count > 1 Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New jalralorMediaplusClientWinComponent.AssignedUnit.ReadyState(jalralorMediaplusClientWinComponent.AssignedUnit.ReadyState.EnuReadyState.Valid)
+                Return New jalralorMediaplusClientWinComponent.AssignedUnit.ReadyState(jalralorMediaplusClientWinComponent.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'vérif bonne cellule observée
@@ -280,7 +280,7 @@ Friend Class AU4x8509
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New jalralorMediaplusClientWinComponent.AssignedUnit.ReadyState(jalralorMediaplusClientWinComponent.AssignedUnit.ReadyState.EnuReadyState.Valid)
+                Return New jalralorMediaplusClientWinComponent.AssignedUnit.ReadyState(jalralorMediaplusClientWinComponent.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
 
@@ -301,7 +301,7 @@ Friend Class AU4x8509
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New jalralorMediaplusClientWinComponent.AssignedUnit.ReadyState(jalralorMediaplusClientWinComponent.AssignedUnit.ReadyState.EnuReadyState.Valid)
+        Return New jalralorMediaplusClientWinComponent.AssignedUnit.ReadyState(jalralorMediaplusClientWinComponent.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As jalralorMediaplusClientWinComponent.AssignedUnit.ReadyState
@@ -310,13 +310,13 @@ Friend Class AU4x8509
             'Common tasks
             Dim retour As jalralorMediaplusClientWinComponent.AssignedUnit.ReadyState
             retour = My.Component.TestComplete.CommonTasks(Resources)
-            If retour.ReadyState <> jalralorMediaplusClientWinComponent.AssignedUnit.ReadyState.EnuReadyState.Valid Then
-                If retour.ReadyState = jalralorMediaplusClientWinComponent.AssignedUnit.ReadyState.EnuReadyState.Invalid Then
+            If retour.ReadyState <> jalralorMediaplusClientWinComponent.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If retour.ReadyState = jalralorMediaplusClientWinComponent.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     ' Only the Invalid state closes the files in the working and template
                     ' folders before returning. Any other non-Valid state returns with files
                     ' open and user settings not restored.
                     Dim res As jalralorMediaplusClientWinComponent.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If res.ReadyState <> jalralorMediaplusClientWinComponent.AssignedUnit.ReadyState.EnuReadyState.Valid Then
+                    If res.ReadyState <> jalralorMediaplusClientWinComponent.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return res
                     End If
@@ -329,7 +329,7 @@ Friend Class AU4x8509
             ' Returning here leaves the working file open, the watch pane as it is, and user
             ' parameters not restored.
             retour = My.Component.PreTest.IsInEditMode(Resources)
-            If retour.ReadyState <> jalralorMediaplusClientWinComponent.AssignedUnit.ReadyState.EnuReadyState.Valid Then
+            If retour.ReadyState <> jalralorMediaplusClientWinComponent.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return retour
             End If
@@ -342,7 +342,7 @@ Friend Class AU4x8509
 
             'fermer autre fichiers
             retour = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If retour.ReadyState <> jalralorMediaplusClientWinComponent.AssignedUnit.ReadyState.EnuReadyState.Valid Then
+            If retour.ReadyState <> jalralorMediaplusClientWinComponent.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return retour
             End If
@@ -352,7 +352,7 @@ Friend Class AU4x8509
 
             'kill folder files process
             retour = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-            If retour.ReadyState <> jalralorMediaplusClientWinComponent.AssignedUnit.ReadyState.EnuReadyState.Valid Then
+            If retour.ReadyState <> jalralorMediaplusClientWinComponent.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return retour
             End If

@@ -68,7 +68,7 @@ Friend Class AU4x8603
       Dim State As AssignedUnit.ReadyState
 
       State = My.Component.PreInit.IsValidApplication(Me.Resources)
-      If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
         Return State
       End If
@@ -107,7 +107,7 @@ Friend Class AU4x8603
     Try
       Dim oFolderInfos As New Base.Component.FolderInfos
       oFolderInfos.SourceFolder = Me.Paths.SourceFilePath
-      oFolderInfos.DestinationFolder = Me.Paths.WorkingFilePath(Me.Resources)
+      oFolderInfos.DestinationFolder = Me.Paths.WorkingFolder(Me.Resources)
 
       ' There is one file pair. PreTest and Init both find the working file through the same
       ' File_DestinationName_1 key.
@@ -120,7 +120,7 @@ Friend Class AU4x8603
       oWb.Activate()
       If Not oWb Is Nothing Then My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Microsoft.Office.Interop.Excel.XlWindowState.xlMaximized
 
-      My.Component.Init.FinalTasks(Me.Paths.WorkingFilePath(Me.Resources))
+      My.Component.Init.FinalTasks(Me.Paths.WorkingFolder(Me.Resources))
 
     Catch ex As WindowsApplicationException
       TraceHelp.FinTrace(Me.GetType.ToString, "Init")
@@ -201,7 +201,7 @@ Friend Class AU4x8603
     TraceHelp.DebutTrace(Me.GetType.ToString, "PreTest")
     Try
       State = My.Component.PreTest.CommonTasks(Me.Resources)
-      If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return State
       End If
@@ -209,47 +209,47 @@ Friend Class AU4x8603
       My.Component.ApplicationManager.Activate()
 
       State = My.Component.PreTest.IsInEditMode(Me.Resources)
-      If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return State
       End If
 
       ' oWb is filled through this call and stays Nothing until it succeeds.
       State = My.Component.PreTest.GetWorkBook(Me.Resources, oWb, Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Me.Paths)
-      If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return State
       End If
 
       State = My.Component.PreTest.IsWorkBookHide(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1"))
-      If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return State
       End If
 
       State = My.Component.PreTest.IsWorkBookActive(Me.Resources, oWb)
-      If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return State
       End If
 
 
       State = My.Component.PreTest.IsSheetNumberOK(Me.Resources, oWb, workbookManager.SheetsCount)
-      If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return State
       End If
 
 
       State = My.Component.PreTest.IsSheetsNameOK(Me.Resources, oWb, workbookManager.SheetsNames)
-      If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return State
       End If
 
 
       State = My.Component.PreTest.IsCommentOK(Resources, oWb, workbookManager.CommentCells)
-      If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return State
       End If
@@ -258,7 +258,7 @@ Friend Class AU4x8603
       ' Checks the table count on the first sheet, because Test reads ListObjects(1) from that
       ' sheet.
       State = My.Component.PreTest.IsListObjectsNumberOk(Resources, CType(oWb.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet))
-      If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return State
       End If
@@ -302,7 +302,7 @@ Friend Class AU4x8603
         result.Score = 0
         result.Message = Me.Resources.GetStringValue("Html_Response_B")
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
       End If
 
 
@@ -311,7 +311,7 @@ Friend Class AU4x8603
         result.Score = 0
         result.Message = Me.Resources.GetStringValue("Html_Response_SRF")
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
       End If
 
 
@@ -320,7 +320,7 @@ Friend Class AU4x8603
         result.Score = 0
         result.Message = Me.Resources.GetStringValue("Html_Response_C")
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
       End If
 
       ' One hint covers three options: the header row must be on, and both first column emphasis
@@ -329,7 +329,7 @@ Friend Class AU4x8603
         result.Score = 0
         result.Message = Me.Resources.GetStringValue("Html_Response_D")
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
       End If
 
       result.Score = 100
@@ -350,7 +350,7 @@ Friend Class AU4x8603
     End Try
 
     TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
   End Function
 
@@ -365,12 +365,12 @@ Friend Class AU4x8603
       Dim ReadyState As AssignedUnit.ReadyState
       ReadyState = My.Component.TestComplete.CommonTasks(Me.Resources)
 
-      If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
-        If ReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Cancel Then
+        If ReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
 
-          Dim Result As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFilePath(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-          If Result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+          Dim Result As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+          If Result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Return Result
           End If
@@ -383,7 +383,7 @@ Friend Class AU4x8603
 
       'seguo test
       ReadyState = My.Component.PreTest.IsInEditMode(Me.Resources)
-      If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return ReadyState
       End If
@@ -392,7 +392,7 @@ Friend Class AU4x8603
       ' files in the working and template folders.
       My.Component.TestComplete.CloseWorkingFile(Me.Resources, enuTypeWorkingFileClose.SendToStagiaire, True)
       ReadyState = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-      If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return ReadyState
       End If
@@ -401,8 +401,8 @@ Friend Class AU4x8603
       ' in PreInit unrestored.
       My.Component.TestComplete.RestoreUserParameters(userParameters)
 
-      ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFilePath(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-      If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+      ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+      If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return ReadyState
       End If

@@ -84,7 +84,7 @@ Friend Class AU4x8605
         Try
             '1- Vérification que c'est la bonne application
             oReadyState = My.Component.PreInit.IsValidApplication(Me.Resources)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.ReadyOk Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Call TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return oReadyState
             End If
@@ -145,7 +145,7 @@ Friend Class AU4x8605
             '2- Ouverture du classeur
             Dim workBook As Microsoft.Office.Interop.Excel.Workbook = My.Component.ApplicationManager.Application.Workbooks.Open(Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")))
             '-- On active le fichier
-            DirectCast(workBook, Excel._Workbook).Activate()
+            DirectCast(workBook, Microsoft.Office.Interop.Excel._Workbook).Activate()
             If Not workBook Is Nothing Then
                 My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Microsoft.Office.Interop.Excel.XlWindowState.xlMaximized
             End If
@@ -239,7 +239,7 @@ Friend Class AU4x8605
         Try
             '1- Pre - Tests communs dans les CCG
             oReadyState = My.Component.PreTest.CommonTasks(Me.Resources)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.ReadyOk Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Call TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return oReadyState
             End If
@@ -249,56 +249,56 @@ Friend Class AU4x8605
 
             '3 – Test du mode édition
             oReadyState = My.Component.PreTest.IsInEditMode(Me.Resources)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.ReadyOk Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Call TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return oReadyState
             End If
 
             '4 – pretest de l'existence de sauvegarde et récupération de l'objet workbook correspondant au fichier en cours
             oReadyState = My.Component.PreTest.GetWorkBook(Me.Resources, WorkBook, Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.ReadyOk Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Call TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return oReadyState
             End If
 
             '5 - Le fichier ne doit pas être passé en "Masquer" par le précédent passage dans la même UA
             oReadyState = My.Component.PreTest.IsWorkBookHide(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1"))
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.ReadyOk Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Call TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return oReadyState
             End If
 
             '6 - S’assurer que la fenêtre Excel concernée est active et déroulée complètement.
             oReadyState = My.Component.PreTest.IsWorkBookActive(Me.Resources, WorkBook)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.ReadyOk Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Call TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return oReadyState
             End If
 
             '7 – Vérifier que le nombre de feuilles dans le classeur est inchangé.
             oReadyState = My.Component.PreTest.IsSheetNumberOK(Me.Resources, WorkBook, workbookManager.SheetsCount)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.ReadyOk Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Call TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return oReadyState
             End If
 
             '8 - Vérifier les noms des feuilles dans le classeur par rapport aux noms enregistrés.
             oReadyState = My.Component.PreTest.IsSheetsNameOK(Me.Resources, WorkBook, workbookManager.SheetsNames)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.ReadyOk Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Call TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return oReadyState
             End If
 
             '9 - La première feuille doit régulièrement contenir une table. Vérifier. 
             oReadyState = My.Component.PreTest.IsListObjectsNumberOk(Me.Resources, DirectCast(WorkBook.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet))
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.ReadyOk Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Call TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return oReadyState
             End If
 
             '10 - Vérifier sur la première feuille le nombre de filtres.
             oReadyState = My.Component.PreTest.CountFilterOk(Me.Resources, DirectCast(WorkBook.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet), 4)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.ReadyOk Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Call TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return oReadyState
             End If
@@ -358,7 +358,7 @@ Friend Class AU4x8605
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_SRF")
                 Call TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_SRF")
-                Return New ReadyState(ReadyState.EnuReadyState.ReadyOk)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             'Récupération de la feuille active
@@ -370,7 +370,7 @@ Friend Class AU4x8605
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_SRF")
                 Call TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_SRF")
-                Return New ReadyState(ReadyState.EnuReadyState.ReadyOk)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             'retour à la cellule A1
@@ -385,18 +385,18 @@ Friend Class AU4x8605
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_C")
                 Call TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_C")
-                Return New ReadyState(ReadyState.EnuReadyState.ReadyOk)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
             '********* TEST CRITERE DU FILTRE "Service" *******
 
             'On teste l'opérateur du filtre de la colonne "Service" (colonne 2)
-            If (oSheetResponse.AutoFilter.Filters.Item(2).[Operator] < Excel.XlAutoFilterOperator.xlOr) Then
+            If (oSheetResponse.AutoFilter.Filters.Item(2).[Operator] < Microsoft.Office.Interop.Excel.XlAutoFilterOperator.xlOr) Then
                 'On sélectionne la cellule concernée pour la remettre en place
                 oSheet.Range(searchParam).Select()
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_D")
                 Call TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_D")
-                Return New ReadyState(ReadyState.EnuReadyState.ReadyOk)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             'On teste le critère 1 et 2 du filtre de la colonne "Service" (colonne 2)
@@ -409,7 +409,7 @@ Friend Class AU4x8605
                     result.Score = 0
                     result.Message = Me.Resources.GetStringValue("Html_Response_D")
                     Call TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_D")
-                    Return New ReadyState(ReadyState.EnuReadyState.ReadyOk)
+                    Return New ReadyState(ReadyState.EnuReadyState.Ok)
                 End If
 
                 ' Catches criteria that are present but empty, which the Nothing test above lets
@@ -421,12 +421,12 @@ Friend Class AU4x8605
                     result.Score = 0
                     result.Message = Me.Resources.GetStringValue("Html_Response_D")
                     Call TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_D")
-                    Return New ReadyState(ReadyState.EnuReadyState.ReadyOk)
+                    Return New ReadyState(ReadyState.EnuReadyState.Ok)
                 End If
             End If
 
             'On teste si l'opérateur est autre qu'un OR entre les 2 critères
-            If (oSheetResponse.AutoFilter.Filters.Item(2).[Operator] > Excel.XlAutoFilterOperator.xlOr) Then
+            If (oSheetResponse.AutoFilter.Filters.Item(2).[Operator] > Microsoft.Office.Interop.Excel.XlAutoFilterOperator.xlOr) Then
                 'On teste si le critère est un tableau (il y a plus de 2 lignes de données du tableau affichées)
                 If Not TypeOf oSheetResponse.AutoFilter.Filters.Item(2).Criteria1 Is System.Array Then
                     'On sélectionne la cellule concernée pour la remettre en place
@@ -434,7 +434,7 @@ Friend Class AU4x8605
                     result.Score = 0
                     result.Message = Me.Resources.GetStringValue("Html_Response_D")
                     Call TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_D")
-                    Return New ReadyState(ReadyState.EnuReadyState.ReadyOk)
+                    Return New ReadyState(ReadyState.EnuReadyState.Ok)
                 Else
                     'Là, on a 2 lignes => on cherche les index des 2 lignes dans le tableau
                     Dim arrCriteria1 As System.Array = DirectCast(oSheetResponse.AutoFilter.Filters.Item(2).Criteria1, System.Array)
@@ -456,14 +456,14 @@ Friend Class AU4x8605
                         result.Score = 0
                         result.Message = Me.Resources.GetStringValue("Html_Response_B")
                         Call TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_B")
-                        Return New ReadyState(ReadyState.EnuReadyState.ReadyOk)
+                        Return New ReadyState(ReadyState.EnuReadyState.Ok)
                     End If
                     'On sélectionne la cellule concernée pour la remettre en place
                     oSheet.Range(searchParam).Select()
                     result.Score = 0
                     result.Message = Me.Resources.GetStringValue("Html_Response_D")
                     Call TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_D")
-                    Return New ReadyState(ReadyState.EnuReadyState.ReadyOk)
+                    Return New ReadyState(ReadyState.EnuReadyState.Ok)
                 End If
             End If
 
@@ -477,7 +477,7 @@ Friend Class AU4x8605
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_D")
                 Call TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_D")
-                Return New ReadyState(ReadyState.EnuReadyState.ReadyOk)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             If (Not (strCriteria2.ToLower.Contains(Me.Resources.GetStringValue("Var_Filter1").ToLower) Or _
@@ -487,7 +487,7 @@ Friend Class AU4x8605
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_D")
                 Call TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_D")
-                Return New ReadyState(ReadyState.EnuReadyState.ReadyOk)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             'Si l'un seul des 2 filtres est saisi correctement
@@ -505,7 +505,7 @@ Friend Class AU4x8605
                     result.Score = 0
                     result.Message = Me.Resources.GetStringValue("Html_Response_D")
                     Call TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_D")
-                    Return New ReadyState(ReadyState.EnuReadyState.ReadyOk)
+                    Return New ReadyState(ReadyState.EnuReadyState.Ok)
                 End If
             End If
 
@@ -522,7 +522,7 @@ Friend Class AU4x8605
                     result.Score = 0
                     result.Message = Me.Resources.GetStringValue("Html_Response_D")
                     Call TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_D")
-                    Return New ReadyState(ReadyState.EnuReadyState.ReadyOk)
+                    Return New ReadyState(ReadyState.EnuReadyState.Ok)
                 End If
             End If
 
@@ -547,7 +547,7 @@ Friend Class AU4x8605
         End Try
         'trace fin méthode
         Call TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Ok")
-        Return New ReadyState(ReadyState.EnuReadyState.ReadyOk)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -569,10 +569,10 @@ Friend Class AU4x8605
             ' Only a ReadyKo result closes the files in the working and template folders before
             ' returning. If that close fails, its state is returned in place of the original one.
             ' Other non-OK states return without closing anything.
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.ReadyOk Then
-                If oReadyState.ReadyState = ReadyState.EnuReadyState.ReadyKo Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                If oReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
                     Dim closeState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)
-                    If closeState.ReadyState <> ReadyState.EnuReadyState.ReadyOk Then
+                    If closeState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         Call TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                         Return closeState
                     End If
@@ -583,7 +583,7 @@ Friend Class AU4x8605
 
             '2 Verifier que le mode edition est toujours present
             oReadyState = My.Component.PreTest.IsInEditMode(Me.Resources)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.ReadyOk Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Call TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return oReadyState
             End If
@@ -593,7 +593,7 @@ Friend Class AU4x8605
 
             '4 Fermeture des classeurs Excel ouverts supplémentaires
             oReadyState = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.ReadyOk Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Call TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return oReadyState
             End If
@@ -603,7 +603,7 @@ Friend Class AU4x8605
 
             '-- Fermeture automatique de tous les fichiers si certains ont oublié d'être fermés
             oReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)
-            If oReadyState.ReadyState <> ReadyState.EnuReadyState.ReadyOk Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Call TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return oReadyState
             End If

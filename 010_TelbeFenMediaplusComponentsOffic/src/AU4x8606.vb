@@ -352,7 +352,7 @@ Friend Class AU4x8606
                 result.Message = Resources.GetStringValue("Html_Response_SRF")
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New ReadyState(ReadyState.EnuReadyState.Ok)
+                Return New AssignedUnit.ReadyState(EnuReadyState.Ok)
             End If
 
             ' The order of these branches decides the feedback. Column 4 must be filtered, column
@@ -366,7 +366,7 @@ Friend Class AU4x8606
                 result.Message = Resources.GetStringValue("Html_Response_SRF")
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New ReadyState(ReadyState.EnuReadyState.Ok)
+                Return New AssignedUnit.ReadyState(EnuReadyState.Ok)
 
             ElseIf Not exWorksheet.AutoFilter.Filters(2).On Then
                 ' Réponse : B) Toutes les valeurs 
@@ -378,7 +378,7 @@ Friend Class AU4x8606
                 result.Message = Resources.GetStringValue("Html_Response_B")
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New ReadyState(ReadyState.EnuReadyState.Ok)
+                Return New AssignedUnit.ReadyState(EnuReadyState.Ok)
             ElseIf exWorksheet.AutoFilter.Filters(1).On Or exWorksheet.AutoFilter.Filters(3).On Then
                 ' Réponse : D) Uniquement les valeurs extrémes.
                 ' Les filtres leurs valeurs inférieures et supérieures sont actifs.
@@ -389,7 +389,7 @@ Friend Class AU4x8606
                 result.Message = Resources.GetStringValue("Html_Response_D")
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
-                Return New ReadyState(ReadyState.EnuReadyState.Ok)
+                Return New AssignedUnit.ReadyState(EnuReadyState.Ok)
 
                 ' Réponse : C) Trop proche des extrêmes
                 ' Un filtre sur la dernière colonne existe. 
@@ -398,7 +398,7 @@ Friend Class AU4x8606
                 result.Message = Resources.GetStringValue("Html_Response_C")
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New ReadyState(ReadyState.EnuReadyState.Ok)
+                Return New AssignedUnit.ReadyState(EnuReadyState.Ok)
 
             Else
                 ' The score is either 0 or 100. No partial credit exists.
@@ -424,7 +424,7 @@ Friend Class AU4x8606
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New ReadyState(ReadyState.EnuReadyState.Ok)
+        Return New AssignedUnit.ReadyState(EnuReadyState.Ok)
 
     End Function
 
@@ -539,7 +539,7 @@ Friend Class AU4x8606
             If ready.ReadyState <> EnuReadyState.Ok Then
 
                 ' Vérifie si le fichier pénalisant est présent, si oui on le ferme avant de revenir au navigateur 
-                If ready.ReadyState = EnuReadyState.Penalized Then
+                If ready.ReadyState = EnuReadyState.Ko Then
 
                     Dim closeReady As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
 

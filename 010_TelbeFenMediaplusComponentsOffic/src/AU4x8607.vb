@@ -5,7 +5,7 @@ Imports TelbeFen.Mediaplus.Client.Plugin.Base.Component
 Imports TelbeFen.Mediaplus.Client.Plugin.Base.V1
 
 Imports TelbeFen.Mediaplus.Components.Office.V2016.Excel.Component
-Imports TelbeFen.Mediaplus.Components.Office.V2016.Excel.My.Component
+Imports TelbeFen.Mediaplus.Components.Office.V2016.Excel.AssignedUnits.My.Component
 Imports TelbeFen.Mediaplus.Components.Office.V2016.Excel.AssignedUnits.Tools.TraceHelp
 
 
@@ -76,7 +76,7 @@ Friend Class AU4x8607
             Dim currentState As AssignedUnit.ReadyState
 
             currentState = My.Component.PreInit.IsValidApplication(Me.Resources)
-            If currentState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If currentState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreInit")
                 Return currentState
             End If
@@ -136,7 +136,7 @@ Friend Class AU4x8607
 
             Dim folderInfo As New FolderInfos
             folderInfo.SourceFolder = Me.Paths.SourceFilePath
-            folderInfo.DestinationFolder = Me.Paths.WorkingDirectory(Me.Resources)
+            folderInfo.DestinationFolder = Me.Paths.WorkingFolder(Me.Resources)
 
             fileInfo = New FileInfos(Me.Resources.GetStringValue("File_SourceName_1"), Me.Resources.GetStringValue("File_DestinationName_1"))
             folderInfo.FileInfosList.Add(fileInfo)
@@ -157,7 +157,7 @@ Friend Class AU4x8607
                 Microsoft.Office.Interop.Excel.Window).WindowState =
                 Microsoft.Office.Interop.Excel.XlWindowState.xlMaximized
             End If
-            My.Component.Init.FinalTasks(Me.Paths.WorkingDirectory(Me.Resources))
+            My.Component.Init.FinalTasks(Me.Paths.WorkingFolder(Me.Resources))
 
         Catch ex As WindowsApplicationException
 
@@ -258,7 +258,7 @@ Friend Class AU4x8607
             ' Perform common PreTests
             currentState = My.Component.PreTest.CommonTasks(Me.Resources)
 
-            If currentState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If currentState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreTest")
                 Return currentState
             End If
@@ -268,7 +268,7 @@ Friend Class AU4x8607
             My.Component.ApplicationManager.Activate()
 
             currentState = My.Component.PreTest.IsInEditMode(Me.Resources)
-            If currentState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If currentState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreTest")
                 Return currentState
             End If
@@ -276,37 +276,37 @@ Friend Class AU4x8607
             currentState = My.Component.PreTest.GetWorkBook(Me.Resources, wbWorkbook,
                 Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Me.Paths)
 
-            If currentState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If currentState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreTest")
                 Return currentState
             End If
 
             currentState = My.Component.PreTest.IsWorkBookHide(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1"))
-            If currentState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If currentState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreTest")
                 Return currentState
             End If
 
             currentState = My.Component.PreTest.IsWorkBookActive(Me.Resources, wbWorkbook)
-            If currentState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If currentState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreTest")
                 Return currentState
             End If
 
             currentState = My.Component.PreTest.IsSheetNumberOK(Me.Resources, wbWorkbook, workbookTracker.SheetsCount)
-            If currentState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If currentState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreTest")
                 Return currentState
             End If
 
             currentState = My.Component.PreTest.IsSheetsNameOK(Me.Resources, wbWorkbook, workbookTracker.SheetsNames)
-            If currentState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If currentState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreTest")
                 Return currentState
             End If
 
             currentState = My.Component.PreTest.IsListObjectsNumberOk(Me.Resources, DirectCast(wbWorkbook.Sheets(1), Worksheet))
-            If currentState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If currentState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreTest")
                 Return currentState
             End If
@@ -315,7 +315,7 @@ Friend Class AU4x8607
             ' table's column count changes.
             currentState = My.Component.PreTest.CountFilterOk(Me.Resources, DirectCast(
                 wbWorkbook.Sheets(1), Worksheet), 4)
-            If currentState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If currentState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreTest")
                 Return currentState
             End If
@@ -523,14 +523,14 @@ Friend Class AU4x8607
 
             currentState = My.Component.TestComplete.CommonTasks(Me.Resources)
 
-            If currentState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If currentState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' Si, bien que l'application ne soit pas prête, la suite du traitement prévoit
                 ' de la fermer, la suite du processus devient autorisée
-                If currentState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.ReadyNotOk Then
+                If currentState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     ' Si la fermeture échoue, renvoyer le readyState d'erreur
                     Dim result As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-                    If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+                    If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         FinTrace(Me.GetType.ToString, "TestComplete")
                         Return result 'Closing the file has failed
                     End If
@@ -542,7 +542,7 @@ Friend Class AU4x8607
             End If
 
             currentState = My.Component.PreTest.IsInEditMode(Me.Resources)
-            If currentState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If currentState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 FinTrace(Me.GetType.ToString, "TestComplete")
                 Return currentState
@@ -554,7 +554,7 @@ Friend Class AU4x8607
 
             ' Close all other file
             currentState = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If currentState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If currentState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 FinTrace(Me.GetType.ToString, "TestComplete")
                 Return currentState
@@ -566,7 +566,7 @@ Friend Class AU4x8607
             My.Component.TestComplete.RestoreUserParameters(savedUserParameters)
 
             currentState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-            If currentState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If currentState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "TestComplete")
                 Return currentState 'Closing the file has failed
             End If

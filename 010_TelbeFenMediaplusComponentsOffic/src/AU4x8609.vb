@@ -70,7 +70,7 @@ Friend Class AU4x8609
             Dim state As AssignedUnit.ReadyState = My.Component.PreInit.IsValidApplication(Me.Resources)
             ' An invalid client application returns at once, so the common tasks, the saving of
             ' user parameters and the base PreInit are all skipped.
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOK Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return state
             End If
@@ -220,7 +220,7 @@ Me.Paths.WorkingFile(Me.Resources, CType(Me.Resources, V1.ResourceManager).GetSt
             oState = My.Component.PreTest.CommonTasks(Me.Resources)
             ' Each check returns its state as soon as it is not ReadyOK. Later checks then rely on
             ' the workbook found and validated by the earlier ones.
-            If oState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOK Then
+            If oState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oState
             End If
@@ -230,61 +230,61 @@ Me.Paths.WorkingFile(Me.Resources, CType(Me.Resources, V1.ResourceManager).GetSt
             '
             ' Is in EDIT mode
             oState = My.Component.PreTest.IsInEditMode(Me.Resources)
-            If oState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOK Then
+            If oState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oState
             End If
             '
             ' Work book can be found
             oState = My.Component.PreTest.GetWorkBook(Me.Resources, wbk, Me.Paths.WorkingFile(Me.Resources, CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1")), Me.Paths)
-            If oState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOK Then
+            If oState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oState
             End If
             '
             ' Work book name correct
             oState = My.Component.PreTest.IsWorkBookHide(Me.Resources, CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
-            If oState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOK Then
+            If oState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oState
             End If
             '
             ' Work book active
             oState = My.Component.PreTest.IsWorkBookActive(Me.Resources, wbk)
-            If oState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOK Then
+            If oState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oState
             End If
             '
             ' Sheets Name 
             oState = My.Component.PreTest.IsSheetNumberOK(Me.Resources, wbk, Me.workbookManager.SheetsCount)
-            If oState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOK Then
+            If oState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oState
             End If
             oState = My.Component.PreTest.IsSheetsNameOK(Me.Resources, wbk, Me.workbookManager.SheetsNames)
-            If oState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOK Then
+            If oState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oState
             End If
             '
             ' Modifications made
             oState = My.Component.PreTest.HasModifiedCells(Me.Resources, CType(wbk.Sheets.Item(1), XL.Worksheet), Me.workbookManager.CellsReferenceText, My.Component.PreTest.ValueType.TEXT)
-            If oState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOK Then
+            If oState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oState
             End If
             '
             ' Start editing authorized cells
             oState = My.Component.PreTest.IsValidCell(Me.Resources, CType(wbk.Sheets.Item(1), XL.Worksheet), New String() {"H5:I5", "H6:I11"})
-            If oState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOK Then
+            If oState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oState
             End If
             '
             ' Message on active cell
             oState = My.Component.PreTest.IsCommentOK(CType(Me.Resources, V1.ResourceManager), wbk, Me.workbookManager.CommentCells)
-            If oState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOK Then
+            If oState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oState
             End If
@@ -347,14 +347,14 @@ Me.Paths.WorkingFile(Me.Resources, CType(Me.Resources, V1.ResourceManager).GetSt
                 result.Score = 0
                 result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyOK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             If IsEmpty(rngCellCityText) Then
                 result.Score = 0
                 result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyOK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
 
@@ -368,7 +368,7 @@ Me.Paths.WorkingFile(Me.Resources, CType(Me.Resources, V1.ResourceManager).GetSt
                 result.Score = 0
                 result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyOK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' J5 must stay empty. It is also outside the cells PreTest allows to be edited.
@@ -376,7 +376,7 @@ Me.Paths.WorkingFile(Me.Resources, CType(Me.Resources, V1.ResourceManager).GetSt
                 result.Score = 0
                 result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyOK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' H6:I11 is 6 rows by 2 columns, so it has 12 cells. Cells(k) walks them row by row:
@@ -395,12 +395,12 @@ Me.Paths.WorkingFile(Me.Resources, CType(Me.Resources, V1.ResourceManager).GetSt
                         result.Score = 0
                         result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_E")
                         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_E")
-                        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyOK)
+                        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                     Else
                         result.Score = 0
                         result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_D")
                         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
-                        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyOK)
+                        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
                     End If
                 End If
@@ -438,7 +438,7 @@ Me.Paths.WorkingFile(Me.Resources, CType(Me.Resources, V1.ResourceManager).GetSt
         End Try
         '
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyOK)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
         '
     End Function
     '
@@ -450,13 +450,13 @@ Me.Paths.WorkingFile(Me.Resources, CType(Me.Resources, V1.ResourceManager).GetSt
             '
             Dim oState As AssignedUnit.ReadyState
             oState = My.Component.TestComplete.CommonTasks(Me.Resources)
-            If oState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOK Then
+            If oState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' When the common tasks report Exception, the files in the working and template
                 ' folders are still closed. The original state is returned unless that closing
                 ' fails, in which case the closing state is returned instead.
-                If oState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Exception Then
+                If oState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim oState2 As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-                    If oState2.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOK Then
+                    If oState2.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return oState2
                     End If
@@ -467,7 +467,7 @@ Me.Paths.WorkingFile(Me.Resources, CType(Me.Resources, V1.ResourceManager).GetSt
             '
             ' Is in EDIT mode
             oState = My.Component.PreTest.IsInEditMode(Me.Resources)
-            If oState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOK Then
+            If oState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return oState
             End If
@@ -477,7 +477,7 @@ Me.Paths.WorkingFile(Me.Resources, CType(Me.Resources, V1.ResourceManager).GetSt
             '
             ' Close other file
             oState = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If oState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOK Then
+            If oState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return oState
             End If
@@ -487,7 +487,7 @@ Me.Paths.WorkingFile(Me.Resources, CType(Me.Resources, V1.ResourceManager).GetSt
             '
             ' Close all files in Template Folder
             oState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-            If oState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOK Then
+            If oState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return oState
             End If

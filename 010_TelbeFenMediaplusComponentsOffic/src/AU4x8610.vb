@@ -79,7 +79,7 @@ Friend Class AU4x8610
             Dim returnValue = My.Component.PreInit.IsValidApplication(MyBase.Resources)
             ' When the environment is not valid, nothing is saved and the base PreInit is not
             ' called.
-            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyToAction Then
+            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return returnValue
             End If
@@ -258,7 +258,7 @@ Friend Class AU4x8610
             ' Tasks in Common
             '
             Dim returnValue = My.Component.PreTest.CommonTasks(MyBase.Resources)
-            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyToAction Then
+            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return returnValue
             End If
@@ -270,7 +270,7 @@ Friend Class AU4x8610
             ' Tests if is in edit mode
             '
             returnValue = My.Component.PreTest.IsInEditMode(MyBase.Resources)
-            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyToAction Then
+            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return returnValue
             End If
@@ -279,7 +279,7 @@ Friend Class AU4x8610
             returnValue = My.Component.PreTest.GetWorkBook(MyBase.Resources, xlBook, _
                                                         Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), _
                                                         Paths)
-            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyToAction Then
+            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return returnValue
             End If
@@ -288,7 +288,7 @@ Friend Class AU4x8610
             ' Vérification de la visibilité du classeur
             '
             returnValue = My.Component.PreTest.IsWorkBookHide(MyBase.Resources, MyBase.Resources.GetStringValue("File_DestinationName_1"))
-            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyToAction Then
+            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return returnValue
             End If
@@ -297,21 +297,21 @@ Friend Class AU4x8610
             ' vérification que le classeur est le fichier actif
             '
             returnValue = My.Component.PreTest.IsWorkBookActive(Resources, xlBook)
-            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyToAction Then
+            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return returnValue
             End If
 
             ' Contrôle du nombre de feuille dans le classeur
             returnValue = My.Component.PreTest.IsSheetNumberOK(Resources, xlBook, bookManager.SheetsCount)
-            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyToAction Then
+            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return returnValue
             End If
 
             ' Contrôle du nom des feuilles dans le classeur
             returnValue = My.Component.PreTest.IsSheetsNameOK(Resources, xlBook, bookManager.SheetsNames)
-            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyToAction Then
+            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return returnValue
             End If
@@ -322,7 +322,7 @@ Friend Class AU4x8610
             returnValue = My.Component.PreTest.HasModifiedCells(MyBase.Resources, CType(xlBook.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet), _
                                                      bookManager.CellsReferenceText, My.Component.PreTest.ValueType.TEXT)
             ' Compares sheet 1 against the texts stored in InitComplete, as text values.
-            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyToAction Then
+            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return returnValue
             End If
@@ -331,7 +331,7 @@ Friend Class AU4x8610
             '
             returnValue = My.Component.PreTest.IsCommentOK(Me.Resources, xlBook, bookManager.CommentCells)
             ' Checks the comment that InitComplete created on K79.
-            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyToAction Then
+            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return returnValue
             End If
@@ -391,7 +391,7 @@ Friend Class AU4x8610
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_SRF")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyToAction)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'Suppression des erreurs qui surviennent lors de l'utilisation de la fonction exécutée
@@ -401,7 +401,7 @@ Friend Class AU4x8610
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyToAction)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' The function name is localised, so the search uses the name for the current
@@ -415,7 +415,7 @@ Friend Class AU4x8610
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyToAction)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'Si la fonction est presente deux fois dans la formule
@@ -425,7 +425,7 @@ Friend Class AU4x8610
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_E")
                 TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_E")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyToAction)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'Recuperation de la formule de la fonction
@@ -448,7 +448,7 @@ Friend Class AU4x8610
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_D")
                 TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_D")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyToAction)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'Si la cellule de donnees n'est pas la seule des F4,I1 ou I5
@@ -462,7 +462,7 @@ Friend Class AU4x8610
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_E")
                 TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_E")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyToAction)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' The expected criteria text depends on the thread language, like the function
@@ -485,7 +485,7 @@ Friend Class AU4x8610
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_E")
                 TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_E")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyToAction)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'La seule modification autorisee est de remplacer le ":" par des ";" mais ne doit impliquer aucun decalage de plage sinon la fonction
@@ -498,7 +498,7 @@ Friend Class AU4x8610
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_E")
                 TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_E")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyToAction)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Full marks are reached only when every check above passed.
@@ -523,7 +523,7 @@ Friend Class AU4x8610
             xlRange = Nothing
         End Try
         TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyToAction)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -537,14 +537,14 @@ Friend Class AU4x8610
 
             ' Tâches communes à toutes les unités assignées
             Dim returnValue = My.Component.TestComplete.CommonTasks(Resources)
-            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyToAction Then
+            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Even when the common tasks ask for reinitialisation, the files in the
                 ' working folders are closed first. A failed close returns its own state
                 ' instead of NeedInitialization.
-                If returnValue.ReadyState = AssignedUnit.ReadyState.EnuReadyState.NeedInitialization Then
+                If returnValue.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     ' Sauvegarde de notre travail avant la fermeture
                     Dim Saved = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If Saved.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyToAction Then
+                    If Saved.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                         Return Saved
                     End If
@@ -558,7 +558,7 @@ Friend Class AU4x8610
             '
             returnValue = My.Component.PreTest.IsInEditMode(Resources)
             ' Closing and restoring happen only when the application is not in edit mode.
-            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyToAction Then
+            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return returnValue
             End If
@@ -568,7 +568,7 @@ Friend Class AU4x8610
 
             ' Fermeture des autres fichiers ouverts autre que les fichiers modèles et objets
             returnValue = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyToAction Then
+            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return returnValue
             End If
@@ -580,7 +580,7 @@ Friend Class AU4x8610
             returnValue = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
             ' Runs after the user parameters are restored. A failure here still returns before
             ' the base TestComplete.
-            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyToAction Then
+            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return returnValue
             End If

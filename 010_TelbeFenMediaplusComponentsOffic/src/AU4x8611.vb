@@ -3,7 +3,7 @@ Imports TelbeFen.Mediaplus.Client.Plugin.Base.Component
 Imports TelbeFen.Mediaplus.Components.Office.V2016.Excel.AssignedUnits.Tools
 Imports AssignedUnit = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit
 Imports XL = Microsoft.Office.Interop.Excel
-Imports MyComponent = TelbeFen.Mediaplus.Components.Office.V2016.Excel.My.Component
+Imports MyComponent = TelbeFen.Mediaplus.Components.Office.V2016.Excel.AssignedUnits.My.Component
 
 Friend Class AU4x8611
     Inherits AssignedUnitModel
@@ -80,7 +80,7 @@ Friend Class AU4x8611
             ' The application check runs first. A non-Ready state returns before any common
             ' task runs or any setting is saved.
             Dim objResult As AssignedUnit.ReadyState = MyComponent.PreInit.IsValidApplication(Resources)
-            If objResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If objResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return objResult
             End If
@@ -275,7 +275,7 @@ Friend Class AU4x8611
         Try
             ' Vérification des statut ( Browse / Edition )
             objReadyState = MyComponent.PreTest.CommonTasks(Resources)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return objReadyState
             End If
@@ -285,7 +285,7 @@ Friend Class AU4x8611
             ' Mode édition
             ' Note : voir vue / barre d'état
             objReadyState = MyComponent.PreTest.IsInEditMode(Resources)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return objReadyState
             End If
@@ -302,21 +302,21 @@ Friend Class AU4x8611
             objReadyState = MyComponent.PreTest.GetWorkBook(Resources, xlWorkbook, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
             ' xlWorkbook is filled by GetWorkBook just above. Every check below uses it, so
             ' they must stay after this return.
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return objReadyState
             End If
 
             ' Vérification fichier caché
             objReadyState = MyComponent.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return objReadyState
             End If
 
             ' Vérification classeur actif
             objReadyState = MyComponent.PreTest.IsWorkBookActive(Resources, xlWorkbook)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return objReadyState
             End If
@@ -325,28 +325,28 @@ Friend Class AU4x8611
             objReadyState = MyComponent.PreTest.IsSheetNumberOK(Resources, xlWorkbook, objWorkbookManager.SheetsCount)
             ' The sheet count is checked before the sheet names. Both rely on the lists built
             ' in InitComplete.
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return objReadyState
             End If
 
             ' 2ème vérification : Nom des feuilles 
             objReadyState = MyComponent.PreTest.IsSheetsNameOK(Resources, xlWorkbook, objWorkbookManager.SheetsNames)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return objReadyState
             End If
 
             ' 3ème vérification : Commentaires
             objReadyState = MyComponent.PreTest.IsCommentOK(Resources, xlWorkbook, objWorkbookManager.CommentCells)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return objReadyState
             End If
 
             ' 4ème vérification : Cellules modifiées
             objReadyState = MyComponent.PreTest.HasModifiedCells(Resources, DirectCast(xlWorkbook.Sheets(1), XL.Worksheet), objWorkbookManager.CellsReferenceText, MyComponent.PreTest.ValueType.TEXT)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return objReadyState
             End If
@@ -412,12 +412,12 @@ Friend Class AU4x8611
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_SRF")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             ElseIf oPivotTables.Count > 1 Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' COM collections are 1-based. The count checks above guarantee exactly one item.
@@ -470,7 +470,7 @@ Friend Class AU4x8611
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Vérifie : Présence d'un seul champs de ligne
@@ -478,7 +478,7 @@ Friend Class AU4x8611
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_D")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_D")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Vérifie : Seul le champ de ligne "Désignation" est d'affiché
@@ -501,7 +501,7 @@ Friend Class AU4x8611
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_D")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_D")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Vérifie : Présence d'un seul champs de colonne
@@ -509,7 +509,7 @@ Friend Class AU4x8611
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_E")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_E")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Vérifier que le champ de colonne est bien "An" 
@@ -527,7 +527,7 @@ Friend Class AU4x8611
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_E")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_E")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Vérifie : Le tableau croisé ne comporte qu'un seul champ de données
@@ -535,7 +535,7 @@ Friend Class AU4x8611
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_H")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_H")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Vérifie : Présence du champ "Prix achat € HT"
@@ -561,7 +561,7 @@ Friend Class AU4x8611
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_G")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_G")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Vérifie : Calcul effectué par le tableau croisé est bien la "Somme"
@@ -569,7 +569,7 @@ Friend Class AU4x8611
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_F")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_F")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Bravo 
@@ -598,7 +598,7 @@ Friend Class AU4x8611
 
         TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
         ' Reached only after every check passed and the score was set to 100.
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As AssignedUnit.ReadyState
@@ -611,12 +611,12 @@ Friend Class AU4x8611
             ' When the common tasks report NoTrap, the files in the template folder are still
             ' closed before that state is returned. Any other non-Ready state returns at once.
             Dim objReadyState As AssignedUnit.ReadyState = MyComponent.TestComplete.CommonTasks(Resources)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
-                If objReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.NoTrap Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If objReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     ' ##########################################################################################################
                     ' FERMETURE DE TOUS LES FICHIERS DU REPERTOIRE TEMPLATE
                     Dim objTestComplete As AssignedUnit.ReadyState = MyComponent.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If objTestComplete.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                    If objTestComplete.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return objTestComplete
                     End If
@@ -627,7 +627,7 @@ Friend Class AU4x8611
 
             ' Vérification mode édition
             objReadyState = MyComponent.PreTest.IsInEditMode(Resources)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return objReadyState
             End If
@@ -642,7 +642,7 @@ Friend Class AU4x8611
 
             ' Fermeture de tous les classeurs 
             objReadyState = MyComponent.TestComplete.CloseOtherFiles(Resources)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return objReadyState
             End If
@@ -654,7 +654,7 @@ Friend Class AU4x8611
             ' ##########################################################################################################
             ' FERMETURE DE TOUS LES FICHIERS DU REPERTOIRE TEMPLATE
             objReadyState = MyComponent.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return objReadyState
             End If

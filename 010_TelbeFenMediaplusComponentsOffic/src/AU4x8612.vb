@@ -50,7 +50,7 @@ Friend Class AU4x8612
             Dim ready = My.Component.PreInit.IsValidApplication(Resources)
             ' Returns the environment state at once when it is not Ready. The trace is closed
             ' on this path too, so every DebutTrace has a matching FinTrace.
-            If Not ready.ReadyState = ReadyState.EnuReadyState.Ready Then
+            If Not ready.ReadyState = ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return ready
             End If
@@ -200,7 +200,7 @@ Friend Class AU4x8612
             ' Each check returns its state at the first one that is not Ready, so the order
             ' here decides which problem is reported first.
             Dim ready = My.Component.PreTest.CommonTasks(Resources)
-            If Not ready.ReadyState = ReadyState.EnuReadyState.Ready Then
+            If Not ready.ReadyState = ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ready
             End If
@@ -208,44 +208,44 @@ Friend Class AU4x8612
             My.Component.ApplicationManager.Activate()
 
             ready = My.Component.PreTest.IsInEditMode(Resources)
-            If Not ready.ReadyState = ReadyState.EnuReadyState.Ready Then
+            If Not ready.ReadyState = ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ready
             End If
 
             ' Later checks use workbook, so this call must stay before them.
             ready = My.Component.PreTest.GetWorkBook(Resources, workbook, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If Not ready.ReadyState = ReadyState.EnuReadyState.Ready Then
+            If Not ready.ReadyState = ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ready
             End If
 
             ready = My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
-            If Not ready.ReadyState = ReadyState.EnuReadyState.Ready Then
+            If Not ready.ReadyState = ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ready
             End If
 
             ready = My.Component.PreTest.IsWorkBookActive(Resources, workbook)
-            If Not ready.ReadyState = ReadyState.EnuReadyState.Ready Then
+            If Not ready.ReadyState = ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ready
             End If
 
             ready = My.Component.PreTest.IsSheetNumberOK(Resources, workbook, workbookManager.SheetsCount)
-            If Not ready.ReadyState = ReadyState.EnuReadyState.Ready Then
+            If Not ready.ReadyState = ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ready
             End If
 
             ready = My.Component.PreTest.IsSheetsNameOK(Resources, workbook, workbookManager.SheetsNames)
-            If Not ready.ReadyState = ReadyState.EnuReadyState.Ready Then
+            If Not ready.ReadyState = ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ready
             End If
 
-            ready = My.Component.PreTest.IsCommentOK(CType(Resources, Plugin.Base.V1.ResourceManager), workbook, workbookManager.CommentCells)
-            If Not ready.ReadyState = ReadyState.EnuReadyState.Ready Then
+            ready = My.Component.PreTest.IsCommentOK(CType(Resources, Client.Plugin.Base.V1.ResourceManager), workbook, workbookManager.CommentCells)
+            If Not ready.ReadyState = ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ready
             End If
@@ -254,7 +254,7 @@ Friend Class AU4x8612
             ' field names are compared against.
             ready = My.Component.PreTest.HasModifiedCells(Resources, CType(workbook.Sheets(enuWorkbook.Feuil1), Microsoft.Office.Interop.Excel.Worksheet), workbookManager.CellsReferenceText, _
                                        My.Component.PreTest.ValueType.TEXT)
-            If Not ready.ReadyState = ReadyState.EnuReadyState.Ready Then
+            If Not ready.ReadyState = ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ready
             End If
@@ -301,12 +301,12 @@ Friend Class AU4x8612
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             ElseIf pivotTables.Count > 1 Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_A")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Count is exactly 1 at this point, and the collection starts at 1.
@@ -331,7 +331,7 @@ Friend Class AU4x8612
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' vérifer l'argument Orientation (dans RowField et ColumnField) du contrôle croisé
@@ -339,12 +339,12 @@ Friend Class AU4x8612
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_D")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             ElseIf Not IsCorrectColumnField(pivotTable) Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_E")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_E")
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' vérifier le nombre de champs dans DataField du contrôle croisé 
@@ -352,7 +352,7 @@ Friend Class AU4x8612
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' vérifier le champ Somme des Points du DataField du contrôle croisé
@@ -360,12 +360,12 @@ Friend Class AU4x8612
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_G")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_G")
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             ElseIf Not CType(pivotTable.DataFields(1), Microsoft.Office.Interop.Excel.PivotField).Function = Microsoft.Office.Interop.Excel.XlConsolidationFunction.xlSum Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_F")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_F")
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
 
@@ -374,12 +374,12 @@ Friend Class AU4x8612
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_I")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_I")
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             ElseIf Not CType(pivotTable.DataFields(2), Microsoft.Office.Interop.Excel.PivotField).Function = Microsoft.Office.Interop.Excel.XlConsolidationFunction.xlMax Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_H")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_H")
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
 
@@ -402,7 +402,7 @@ Friend Class AU4x8612
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
 
-        Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -410,12 +410,12 @@ Friend Class AU4x8612
         TraceHelp.DebutTrace(Me.GetType.ToString, "TestComplete")
         Try
             Dim ready = My.Component.TestComplete.CommonTasks(Resources)
-            If Not ready.ReadyState = ReadyState.EnuReadyState.Ready Then
+            If Not ready.ReadyState = ReadyState.EnuReadyState.Ok Then
                 ' Only NotReady closes the files in the working and template folders before
                 ' returning. Any other state is returned with the files left open.
-                If ready.ReadyState = ReadyState.EnuReadyState.NotReady Then
+                If ready.ReadyState = ReadyState.EnuReadyState.Ko Then
                     Dim readyClose = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If Not readyClose.ReadyState = ReadyState.EnuReadyState.Ready Then
+                    If Not readyClose.ReadyState = ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return readyClose
                     End If
@@ -425,7 +425,7 @@ Friend Class AU4x8612
             End If
 
             ready = My.Component.PreTest.IsInEditMode(Resources)
-            If Not ready.ReadyState = ReadyState.EnuReadyState.Ready Then
+            If Not ready.ReadyState = ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return ready
             End If
@@ -434,7 +434,7 @@ Friend Class AU4x8612
             ' the sequence before the user settings are restored.
             My.Component.TestComplete.CloseWorkingFile(Resources, enuWorkbook.Feuil1, True)
             ready = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If Not ready.ReadyState = ReadyState.EnuReadyState.Ready Then
+            If Not ready.ReadyState = ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return ready
             End If
@@ -443,7 +443,7 @@ Friend Class AU4x8612
             My.Component.TestComplete.RestoreUserParameters(userParameters)
 
             ready = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-            If Not ready.ReadyState = ReadyState.EnuReadyState.Ready Then
+            If Not ready.ReadyState = ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return ready
             End If

@@ -97,7 +97,7 @@ Class AU4x8613
             oResult = My.Component.PreInit.IsValidApplication(Resources)
             ' An early return here skips both the user settings snapshot and MyBase.PreInit, so
             ' userParameters stays Nothing.
-            If Not (oResult.ReadyState = ReadyState.EnuReadyState.Ready) Then
+            If Not (oResult.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 'Trace DEBUG
                 TraceHelp.FinTrace(MyBase.GetType.ToString, "PreInit")
                 Return oResult
@@ -281,7 +281,7 @@ Class AU4x8613
         Try
 
             oRes = My.Component.PreTest.CommonTasks(Resources)
-            If Not (oRes.ReadyState = ReadyState.EnuReadyState.Ready) Then
+            If Not (oRes.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 'Trace DEBUG
                 TraceHelp.FinTrace(MyBase.GetType.ToString, "PreTest")
                 Return oRes
@@ -293,7 +293,7 @@ Class AU4x8613
             ' Checked after Activate, so an Excel cell still in edit mode blocks grading before
             ' any workbook is read.
             oRes = My.Component.PreTest.IsInEditMode(Resources)
-            If Not (oRes.ReadyState = ReadyState.EnuReadyState.Ready) Then
+            If Not (oRes.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 'Trace DEBUG
                 TraceHelp.FinTrace(MyBase.GetType.ToString, "PreTest")
                 Return oRes
@@ -302,7 +302,7 @@ Class AU4x8613
             'Get Workbook object
             oRes = My.Component.PreTest.GetWorkBook(Resources, wb, Me.Paths.WorkingFile( _
                     Resources, Resources.GetStringValue("File_DestinationName_1")), Me.Paths)
-            If Not (oRes.ReadyState = ReadyState.EnuReadyState.Ready) Then
+            If Not (oRes.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 'Trace DEBUG
                 TraceHelp.FinTrace(MyBase.GetType.ToString, "PreTest")
                 Return oRes
@@ -310,14 +310,14 @@ Class AU4x8613
 
             'Is user file opened and working file hided?
             oRes = My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
-            If Not (oRes.ReadyState = ReadyState.EnuReadyState.Ready) Then
+            If Not (oRes.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 'Trace DEBUG
                 TraceHelp.FinTrace(MyBase.GetType.ToString, "PreTest")
                 Return oRes
             End If
 
             oRes = My.Component.PreTest.IsWorkBookActive(Resources, wb)
-            If Not (oRes.ReadyState = ReadyState.EnuReadyState.Ready) Then
+            If Not (oRes.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 'Trace DEBUG
                 TraceHelp.FinTrace(MyBase.GetType.ToString, "PreTest")
                 Return oRes
@@ -325,7 +325,7 @@ Class AU4x8613
 
             'Is the number of worksheets unchanged?
             oRes = My.Component.PreTest.IsSheetNumberOK(Resources, wb, Me.workbookManager.SheetsCount)
-            If Not (oRes.ReadyState = ReadyState.EnuReadyState.Ready) Then
+            If Not (oRes.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 'Trace DEBUG
                 TraceHelp.FinTrace(MyBase.GetType.ToString, "PreTest")
                 Return oRes
@@ -333,7 +333,7 @@ Class AU4x8613
 
             'Are the sheet names unchanged?
             oRes = My.Component.PreTest.IsSheetsNameOK(Resources, wb, Me.workbookManager.SheetsNames)
-            If Not (oRes.ReadyState = ReadyState.EnuReadyState.Ready) Then
+            If Not (oRes.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 'Trace DEBUG
                 TraceHelp.FinTrace(MyBase.GetType.ToString, "PreTest")
                 Return oRes
@@ -341,7 +341,7 @@ Class AU4x8613
 
             'Is the comment ok ?
             oRes = My.Component.PreTest.IsCommentOK(Resources, wb, Me.workbookManager.CommentCells)
-            If Not (oRes.ReadyState = ReadyState.EnuReadyState.Ready) Then
+            If Not (oRes.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 'Trace DEBUG
                 TraceHelp.FinTrace(MyBase.GetType.ToString, "PreTest")
                 Return oRes
@@ -349,7 +349,7 @@ Class AU4x8613
 
             'Is the number of PivotTable on the second sheet ok ?
             oRes = My.Component.PreTest.IsPivotTableNumberOK(Resources, DirectCast(wb.Sheets(2), Worksheet))
-            If Not (oRes.ReadyState = ReadyState.EnuReadyState.Ready) Then
+            If Not (oRes.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 'Trace DEBUG
                 TraceHelp.FinTrace(MyBase.GetType.ToString, "PreTest")
                 Return oRes
@@ -401,7 +401,7 @@ Class AU4x8613
                 result.Message = Resources.GetStringValue("Html_Response_SRF")
                 'Trace DEBUG
                 TraceHelp.FinTrace(MyBase.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             result.Score = 100
@@ -424,7 +424,7 @@ Class AU4x8613
         'Trace DEBUG
         TraceHelp.FinTrace(MyBase.GetType.ToString, "Test", "Ok")
 
-        Return New ReadyState(ReadyState.EnuReadyState.Ready)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -440,15 +440,15 @@ Class AU4x8613
 
             Dim oRes As ReadyState
             oRes = My.Component.TestComplete.CommonTasks(Resources)
-            If Not (oRes.ReadyState = ReadyState.EnuReadyState.Ready) Then
+            If Not (oRes.ReadyState = ReadyState.EnuReadyState.Ok) Then
 
                 ' Only NotReady triggers cleanup of the Jalralor folders before returning. Any
                 ' other non-Ready state returns with files left open. If the cleanup itself fails,
                 ' its result is returned instead of oRes.
-                If oRes.ReadyState = ReadyState.EnuReadyState.NotReady Then
+                If oRes.ReadyState = ReadyState.EnuReadyState.Ko Then
                     Dim closeResult As ReadyState
                     closeResult = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Resources), Me.Paths.TemplateFolder(Resources), Resources)
-                    If Not (closeResult.ReadyState = ReadyState.EnuReadyState.Ready) Then
+                    If Not (closeResult.ReadyState = ReadyState.EnuReadyState.Ok) Then
                         'Trace DEBUG
                         TraceHelp.FinTrace(MyBase.GetType.ToString, "TestComplete")
                         Return closeResult
@@ -462,7 +462,7 @@ Class AU4x8613
 
             'opened user file ?
             oRes = My.Component.PreTest.IsInEditMode(Resources)
-            If Not (oRes.ReadyState = ReadyState.EnuReadyState.Ready) Then
+            If Not (oRes.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 'Trace DEBUG
                 TraceHelp.FinTrace(MyBase.GetType.ToString, "TestComplete")
                 Return oRes
@@ -475,7 +475,7 @@ Class AU4x8613
             oRes = My.Component.TestComplete.CloseOtherFiles(Resources)
             ' An early return from here on skips RestoreUserParameters. User settings are restored
             ' only after the other files have closed successfully.
-            If Not (oRes.ReadyState = ReadyState.EnuReadyState.Ready) Then
+            If Not (oRes.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 'Trace DEBUG
                 TraceHelp.FinTrace(MyBase.GetType.ToString, "TestComplete")
                 Return oRes
@@ -486,7 +486,7 @@ Class AU4x8613
 
             'Close all files in Jalralor folder
             oRes = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Resources), Me.Paths.TemplateFolder(Resources), Resources)
-            If Not (oRes.ReadyState = ReadyState.EnuReadyState.Ready) Then
+            If Not (oRes.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 'Trace DEBUG
                 TraceHelp.FinTrace(MyBase.GetType.ToString, "TestComplete")
                 Return oRes

@@ -59,7 +59,7 @@ Friend Class AU4x8614
         Try
             Dim lreadyState As ReadyState = PreInitComponent.IsValidApplication(Resources)
 
-            If lreadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If lreadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, NameOf(PreInit))
                 Return lreadyState
             End If
@@ -191,7 +191,7 @@ Friend Class AU4x8614
             ' ones having passed; keep this order.
             lreadyState = PreTestComponent.CommonTasks(Resources)
 
-            If lreadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If lreadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, NameOf(PreTest))
                 Return lreadyState
             End If
@@ -199,7 +199,7 @@ Friend Class AU4x8614
             ApplicationManagerComponent.Activate()
             lreadyState = PreTestComponent.IsInEditMode(Resources)
 
-            If lreadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If lreadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, NameOf(PreTest))
                 Return lreadyState
             End If
@@ -207,19 +207,19 @@ Friend Class AU4x8614
             ' wb is Nothing until this call, so every check that uses wb must stay after it. The
             ' file name must match the one copied and opened in Init.
             lreadyState = PreTestComponent.GetWorkBook(Resources, wb, Paths.WorkingFile(Resources, CType(Resources, Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1")), Paths)
-            If lreadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If lreadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, NameOf(PreTest))
                 Return lreadyState
             End If
 
             lreadyState = PreTestComponent.IsWorkBookHide(Resources, CType(Resources, Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
-            If lreadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If lreadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, NameOf(PreTest))
                 Return lreadyState
             End If
 
             lreadyState = PreTestComponent.IsWorkBookActive(Resources, wb)
-            If lreadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If lreadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, NameOf(PreTest))
                 Return lreadyState
             End If
@@ -227,26 +227,26 @@ Friend Class AU4x8614
             ' SheetsCount and SheetsNames come from InitComplete, so the workbook is checked
             ' against that snapshot rather than the source file.
             lreadyState = PreTestComponent.IsSheetNumberOK(Resources, wb, workbookManager.SheetsCount)
-            If lreadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If lreadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, NameOf(PreTest))
                 Return lreadyState
             End If
 
             lreadyState = PreTestComponent.IsSheetsNameOK(Resources, wb, workbookManager.SheetsNames)
-            If lreadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If lreadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, NameOf(PreTest))
                 Return lreadyState
             End If
 
             lreadyState = PreTestComponent.IsCommentOK(CType(Resources, Plugin.Base.V1.ResourceManager), wb, workbookManager.CommentCells)
-            If lreadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If lreadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, NameOf(PreTest))
                 Return lreadyState
             End If
 
             ' Sheet 2 is fixed here and in Test, so the two must stay in step.
             lreadyState = PreTestComponent.IsPivotTableNumberOK(Resources, CType(wb.Sheets(2), Worksheet))
-            If lreadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If lreadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, NameOf(PreTest))
                 Return lreadyState
             End If
@@ -289,7 +289,7 @@ Friend Class AU4x8614
                     result.Message = CType(Resources, Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_SRF")
 
                     TraceHelp.FinTrace(Me.GetType.ToString, NameOf(Test), "Html_Response_SRF")
-                    Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                    Return New ReadyState(ReadyState.EnuReadyState.Ok)
                 ' Tabular falls out of the Select and reaches the final Ready return with the "Ok"
                 ' trace tag.
                 Case XlLayoutRowType.xlTabularRow
@@ -299,7 +299,7 @@ Friend Class AU4x8614
                     result.Score = 0
                     result.Message = CType(Resources, Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_B")
                     TraceHelp.FinTrace(Me.GetType.ToString, NameOf(Test), "Html_Response_B")
-                    Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                    Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End Select
 
         Catch weae As WindowsApplicationException
@@ -315,7 +315,7 @@ Friend Class AU4x8614
             pivotTable = Nothing
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, NameOf(Test), "Ok")
-        Return New ReadyState(ReadyState.EnuReadyState.Ready)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
     End Function
 
 #End Region
@@ -329,12 +329,12 @@ Friend Class AU4x8614
             Dim lreadyState As ReadyState
             lreadyState = TestCompleteComponent.CommonTasks(Resources)
 
-            If lreadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If lreadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' Only Notready triggers closing files in the working and template folders. Any
                 ' other non-ready state is returned without that step.
-                If lreadyState.ReadyState = ReadyState.EnuReadyState.Notready Then
+                If lreadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
                     Dim lcloseReadyState As ReadyState = TestCompleteComponent.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If lcloseReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+                    If lcloseReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, NameOf(TestComplete))
                         Return lcloseReadyState
                     End If
@@ -345,7 +345,7 @@ Friend Class AU4x8614
 
             lreadyState = PreTestComponent.IsInEditMode(Resources)
 
-            If lreadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If lreadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, NameOf(TestComplete))
                 Return lreadyState
             End If
@@ -354,7 +354,7 @@ Friend Class AU4x8614
 
             lreadyState = TestCompleteComponent.CloseOtherFiles(Resources)
 
-            If lreadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If lreadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, NameOf(TestComplete))
                 Return lreadyState
             End If
@@ -364,7 +364,7 @@ Friend Class AU4x8614
             TestCompleteComponent.RestoreUserParameters(userParameters)
 
             lreadyState = TestCompleteComponent.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-            If lreadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If lreadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, NameOf(TestComplete))
                 Return lreadyState
             End If

@@ -55,7 +55,7 @@ Friend Class AU4x8615
             Dim rsltPreInit As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.PreInit.IsValidApplication(Resources)
             ' Any state other than ManualComplete stops the phase and is passed back
             ' unchanged; ManualComplete means "continue" throughout this class.
-            If rsltPreInit.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ManualComplete Then
+            If rsltPreInit.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return rsltPreInit
             End If
@@ -215,7 +215,7 @@ Friend Class AU4x8615
             rsltPreTest = My.Component.PreTest.CommonTasks(Resources)
             ' Each check returns the first non-continue result, so the order of checks decides
             ' which message the learner sees when several problems exist.
-            If rsltPreTest.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ManualComplete Then
+            If rsltPreTest.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return rsltPreTest
             End If
@@ -223,7 +223,7 @@ Friend Class AU4x8615
             My.Component.ApplicationManager.Activate()
 
             rsltPreTest = My.Component.PreTest.IsInEditMode(Resources)
-            If rsltPreTest.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ManualComplete Then
+            If rsltPreTest.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return rsltPreTest
             End If
@@ -231,54 +231,54 @@ Friend Class AU4x8615
             ' GetWorkBook fills workBook by reference; every later check in this method
             ' depends on it.
             rsltPreTest = My.Component.PreTest.GetWorkBook(Resources, workBook, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If rsltPreTest.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ManualComplete Then
+            If rsltPreTest.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return rsltPreTest
             End If
 
             rsltPreTest = My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
-            If rsltPreTest.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ManualComplete Then
+            If rsltPreTest.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return rsltPreTest
             End If
 
             rsltPreTest = My.Component.PreTest.IsWorkBookActive(Resources, workBook)
-            If rsltPreTest.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ManualComplete Then
+            If rsltPreTest.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return rsltPreTest
             End If
 
             rsltPreTest = My.Component.PreTest.IsSheetNumberOK(Resources, workBook, workbookManager.SheetsCount)
-            If rsltPreTest.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ManualComplete Then
+            If rsltPreTest.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return rsltPreTest
             End If
 
             rsltPreTest = My.Component.PreTest.IsSheetsNameOK(Resources, workBook, workbookManager.SheetsNames)
-            If rsltPreTest.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ManualComplete Then
+            If rsltPreTest.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return rsltPreTest
             End If
 
             rsltPreTest = My.Component.PreTest.HasModifiedCells(Resources, CType(workBook.Sheets(2), Microsoft.Office.Interop.Excel.Worksheet), headerCells, My.Component.PreTest.ValueType.TEXT)
-            If rsltPreTest.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ManualComplete Then
+            If rsltPreTest.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return rsltPreTest
             End If
 
-            If rsltPreTest.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ManualComplete Then
+            If rsltPreTest.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return rsltPreTest
             End If
 
             rsltPreTest = My.Component.PreTest.IsCommentOK(Resources, workBook, workbookManager.CommentCells)
-            If rsltPreTest.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ManualComplete Then
+            If rsltPreTest.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return rsltPreTest
             End If
 
             rsltPreTest = My.Component.PreTest.IsPivotTableNumberOK(Resources, CType(workBook.Sheets(2), Microsoft.Office.Interop.Excel.Worksheet))
-            If rsltPreTest.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ManualComplete Then
+            If rsltPreTest.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return rsltPreTest
             End If
@@ -322,7 +322,7 @@ Friend Class AU4x8615
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_SRF")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ManualComplete)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             Dim slicer1Name As String
@@ -333,7 +333,7 @@ Friend Class AU4x8615
                 ' actual slicer count.
                 result.Message = Resources.GetStringValue("Html_Response_B").Replace("#1", pivotTable.Slicers.Count.ToString)
                 TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_B")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ManualComplete)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             Else
                 ' The prefix comes from the Excel UI language, so the same workbook yields
                 ' different expected cache names on differently localized installs.
@@ -351,7 +351,7 @@ Friend Class AU4x8615
                         result.Score = 0
                         result.Message = Resources.GetStringValue("Html_Response_C")
                         TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_C")
-                        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ManualComplete)
+                        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                     End If
                 Next
             End If
@@ -377,7 +377,7 @@ Friend Class AU4x8615
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_D")
                 TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_D")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ManualComplete)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' IsCorrectSlice sorts the list it receives in place, so the list is cleared
@@ -390,7 +390,7 @@ Friend Class AU4x8615
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_E")
                 TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_E")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ManualComplete)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             result.Score = 100
@@ -413,7 +413,7 @@ Friend Class AU4x8615
             slicer2 = Nothing
         End Try
         TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Ok")
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ManualComplete)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     ''' <summary>
@@ -426,12 +426,12 @@ Friend Class AU4x8615
 
         Try
             rsltTestComplete = My.Component.TestComplete.CommonTasks(Resources)
-            If rsltTestComplete.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ManualComplete Then
+            If rsltTestComplete.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' A Complete result from the common tasks still closes the course files before
                 ' returning; other non-continue states return at once.
-                If rsltTestComplete.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Complete Then
+                If rsltTestComplete.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     Dim rsltCloseFiles As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If rsltCloseFiles.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ManualComplete Then
+                    If rsltCloseFiles.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                         Return rsltCloseFiles
                     End If
@@ -440,7 +440,7 @@ Friend Class AU4x8615
                 Return rsltTestComplete
             End If
             rsltTestComplete = My.Component.PreTest.IsInEditMode(Resources)
-            If rsltTestComplete.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ManualComplete Then
+            If rsltTestComplete.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return rsltTestComplete
             End If
@@ -448,7 +448,7 @@ Friend Class AU4x8615
             My.Component.TestComplete.CloseWorkingFile(Resources, 1, True)
 
             rsltTestComplete = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If rsltTestComplete.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ManualComplete Then
+            If rsltTestComplete.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return rsltTestComplete
             End If
@@ -457,7 +457,7 @@ Friend Class AU4x8615
             My.Component.TestComplete.RestoreUserParameters(userParameters)
 
             rsltTestComplete = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-            If rsltTestComplete.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ManualComplete Then
+            If rsltTestComplete.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return rsltTestComplete
             End If

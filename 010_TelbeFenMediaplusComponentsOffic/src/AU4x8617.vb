@@ -80,7 +80,7 @@ Friend Class AU4x8617
 
             ' Stops before the common tasks and the saving of user parameters when the
             ' application is not ready.
-            If oResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.aucReady Then
+            If oResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return oResult
             End If
@@ -223,7 +223,7 @@ Friend Class AU4x8617
         TraceHelp.DebutTrace(Me.GetType().ToString, "PreTest")
         Try
             oResult = My.Component.PreTest.CommonTasks(Resources)
-            If oResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.aucReady Then
+            If oResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return oResult
             End If
@@ -231,49 +231,49 @@ Friend Class AU4x8617
             ' only if every earlier one returned aucReady.
             My.Component.ApplicationManager.Activate()
             oResult = My.Component.PreTest.IsInEditMode(Resources)
-            If oResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.aucReady Then
+            If oResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return oResult
             End If
             oResult = My.Component.PreTest.GetWorkBook(Resources, oWorkBook, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If oResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.aucReady Then
+            If oResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return oResult
             End If
             oResult = My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
-            If oResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.aucReady Then
+            If oResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return oResult
             End If
             oResult = My.Component.PreTest.IsWorkBookActive(Resources, oWorkBook)
-            If oResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.aucReady Then
+            If oResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return oResult
             End If
             ' Compared with the count recorded in InitComplete.
             oResult = My.Component.PreTest.IsSheetNumberOK(Resources, oWorkBook, workbookManager.SheetsCount)
-            If oResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.aucReady Then
+            If oResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return oResult
             End If
             oResult = My.Component.PreTest.IsSheetsNameOK(Resources, oWorkBook, workbookManager.SheetsNames)
-            If oResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.aucReady Then
+            If oResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return oResult
             End If
             oResult = My.Component.PreTest.IsSheetActive(Resources, CType(oWorkBook.Sheets.Item(1), Microsoft.Office.Interop.Excel.Worksheet))
-            If oResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.aucReady Then
+            If oResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return oResult
             End If
             oResult = My.Component.PreTest.IsSheetActive(Resources, CType(oWorkBook.Sheets.Item(1), Microsoft.Office.Interop.Excel.Worksheet))
-            If oResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.aucReady Then
+            If oResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return oResult
             End If
             ' Compared with the comment cells added in InitComplete.
             oResult = My.Component.PreTest.IsCommentOK(Resources, oWorkBook, workbookManager.CommentCells)
-            If oResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.aucReady Then
+            If oResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return oResult
             End If
@@ -317,7 +317,7 @@ Friend Class AU4x8617
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_SRF")
-                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.aucReady)
+                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Any error value other than #N/A fails at once. #N/A is let through to the
@@ -328,7 +328,7 @@ Friend Class AU4x8617
                     result.Score = 0
                     result.Message = Resources.GetStringValue("Html_Response_B")
                     TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_B")
-                    Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.aucReady)
+                    Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
             End If
 
@@ -347,7 +347,7 @@ Friend Class AU4x8617
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_C")
-                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.aucReady)
+                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'RECHERCHE VLOOKUP() SECOND APPEL
@@ -357,7 +357,7 @@ Friend Class AU4x8617
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_H")
                 TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_H")
-                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.aucReady)
+                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'REGLE CHAINE COMMENCANT PAR VLOOKUP
@@ -379,7 +379,7 @@ Friend Class AU4x8617
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_D")
                 TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_D")
-                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.aucReady)
+                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'SECOND ARGUMENT
@@ -389,7 +389,7 @@ Friend Class AU4x8617
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_E")
                 TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_E")
-                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.aucReady)
+                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' The third argument is the column number, 4. With four arguments it stands alone
@@ -400,7 +400,7 @@ Friend Class AU4x8617
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_F")
                 TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_F")
-                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.aucReady)
+                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'QUATRIEME ARGUMENT  FALSE) SOUCI DEPENDANCE DE LANGUAGE
@@ -413,7 +413,7 @@ Friend Class AU4x8617
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_G")
                 TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_G")
-                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.aucReady)
+                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' The cell must hold nothing but "=" plus the lookup call. Any operator, wrapper
@@ -422,7 +422,7 @@ Friend Class AU4x8617
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_H")
                 TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_H")
-                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.aucReady)
+                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' 100 is given only when every check above passes. The score is never anything but
@@ -443,7 +443,7 @@ Friend Class AU4x8617
             oSheet = Nothing
         End Try
         TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Ok")
-        Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.aucReady)
+        Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As Client.Plugin.Base.AssignedUnit.ReadyState
@@ -452,12 +452,12 @@ Friend Class AU4x8617
         TraceHelp.DebutTrace(Me.GetType().ToString, "TestComplete")
         Try
             oResult = My.Component.TestComplete.CommonTasks(Resources)
-            If oResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.aucReady Then
+            If oResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On a warning, every file is still closed. The warning is then returned,
                 ' unless closing itself reports a state other than ready.
-                If oResult.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.aucWarning Then
+                If oResult.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim oCloseResult As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If oCloseResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.aucReady Then
+                    If oCloseResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                         Return oCloseResult
                     End If
@@ -467,7 +467,7 @@ Friend Class AU4x8617
             End If
             ' Files are closed only when Excel is not in edit mode.
             oResult = My.Component.PreTest.IsInEditMode(Resources)
-            If oResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.aucReady Then
+            If oResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return oResult
             End If
@@ -479,7 +479,7 @@ Friend Class AU4x8617
             'Fermeture des autres fichiers
             '-----------------------------
             oResult = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If oResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.aucReady Then
+            If oResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return oResult
             End If
@@ -491,7 +491,7 @@ Friend Class AU4x8617
             ' Runs after the user parameters are restored. Its result is returned only when it
             ' is not ready.
             oResult = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-            If oResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.aucReady Then
+            If oResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return oResult
             End If

@@ -64,7 +64,7 @@ Friend Class AU4x8703
             Dim returnState As ReadyState = APComponent.PreInit.IsValidApplication(Resources)
             ' When the application is invalid, this returns before SaveUserParameters, and
             ' m_userParameters stays unset. TestComplete passes it to RestoreUserParameters.
-            If returnState.ReadyState <> ReadyState.EnuReadyState.Success Then
+            If returnState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.[GetType]().ToString(), cfunName)
                 Return returnState
             End If
@@ -215,7 +215,7 @@ Friend Class AU4x8703
         Try
             '1. Réalisation des préTests communs à l'AU
             returnState = APComponent.PreTest.CommonTasks(Resources)
-            If returnState.ReadyState <> ReadyState.EnuReadyState.Success Then
+            If returnState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.[GetType]().ToString(), cfunName)
                 Return returnState
             End If
@@ -225,7 +225,7 @@ Friend Class AU4x8703
 
             '2. Test de la validité du Mode Edition
             returnState = APComponent.PreTest.IsInEditMode(Resources)
-            If returnState.ReadyState <> ReadyState.EnuReadyState.Success Then
+            If returnState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.[GetType]().ToString(), cfunName)
                 Return returnState
             End If
@@ -233,70 +233,70 @@ Friend Class AU4x8703
 
             ''3. Test de la validité du Workbook
             returnState = APComponent.PreTest.GetWorkBook(Resources, workbook, Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If returnState.ReadyState <> ReadyState.EnuReadyState.Success Then
+            If returnState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.[GetType]().ToString(), cfunName)
                 Return returnState
             End If
 
             ''4. Test du masquage du Workbook
             returnState = APComponent.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
-            If returnState.ReadyState <> ReadyState.EnuReadyState.Success Then
+            If returnState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.[GetType]().ToString(), cfunName)
                 Return returnState
             End If
 
             '5. Test de l'activation du Workboook
             returnState = APComponent.PreTest.IsWorkBookActive(Resources, workbook)
-            If returnState.ReadyState <> ReadyState.EnuReadyState.Success Then
+            If returnState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.[GetType]().ToString(), cfunName)
                 Return returnState
             End If
 
             '5. Test du nombre de WorkSheets
             returnState = APComponent.PreTest.IsSheetNumberOK(Resources, workbook, m_workbookManager.SheetsCount)
-            If returnState.ReadyState <> ReadyState.EnuReadyState.Success Then
+            If returnState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.[GetType]().ToString(), cfunName)
                 Return returnState
             End If
 
             ''6. Test du nom et de l'ordre des WorkSheets
             returnState = APComponent.PreTest.IsSheetsNameOK(Resources, workbook, m_workbookManager.SheetsNames)
-            If returnState.ReadyState <> ReadyState.EnuReadyState.Success Then
+            If returnState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.[GetType]().ToString(), cfunName)
                 Return returnState
             End If
 
             ''7. Test de l'activation de la feuille 1
             returnState = APComponent.PreTest.IsSheetActive(Resources, CType(workbook.Sheets(1), eWorksheet))
-            If returnState.ReadyState <> ReadyState.EnuReadyState.Success Then
+            If returnState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.[GetType]().ToString(), cfunName)
                 Return returnState
             End If
 
             ''8. Test des commentaires
             returnState = APComponent.PreTest.IsCommentOK(Resources, workbook, m_workbookManager.CommentCells)
-            If returnState.ReadyState <> ReadyState.EnuReadyState.Success Then
+            If returnState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.[GetType]().ToString(), cfunName)
                 Return returnState
             End If
 
             ''9. Cellule B1
             returnState = APComponent.PreTest.IsEmptyCell(Resources, CType(workbook.Sheets(1), eWorksheet), New String() {"B1"})
-            If returnState.ReadyState <> ReadyState.EnuReadyState.Success Then
+            If returnState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.[GetType]().ToString(), cfunName)
                 Return returnState
             End If
 
             ''10. Cellule B1
             returnState = APComponent.PreTest.IsValidCell(Resources, CType(workbook.Sheets(1), eWorksheet), New String() {"B1"})
-            If returnState.ReadyState <> ReadyState.EnuReadyState.Success Then
+            If returnState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.[GetType]().ToString(), cfunName)
                 Return returnState
             End If
 
             'Contrôle de la cellule B1, qui est une date
             returnState = APComponent.PreTest.TypeCellsOk(Resources, CType(workbook.Sheets(1), eWorksheet), New String() {"B1"}, "DateTime", False)
-            If returnState.ReadyState <> ReadyState.EnuReadyState.Success Then
+            If returnState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.[GetType]().ToString(), cfunName)
                 Return returnState
             End If
@@ -343,7 +343,7 @@ Friend Class AU4x8703
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_SRF")
-                Return New ReadyState(ReadyState.EnuReadyState.Success)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' Both error checks run before the value comparison, so an error result scores 0
@@ -352,14 +352,14 @@ Friend Class AU4x8703
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
-                Return New ReadyState(ReadyState.EnuReadyState.Success)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             If COffice.IsErrorValue(rang) Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
-                Return New ReadyState(ReadyState.EnuReadyState.Success)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' Test de la valeur de B2
@@ -367,7 +367,7 @@ Friend Class AU4x8703
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_C")
-                Return New ReadyState(ReadyState.EnuReadyState.Success)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' Score 100 is set only when every check above has passed.
@@ -393,7 +393,7 @@ Friend Class AU4x8703
         End Try
 
         TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
-        Return New ReadyState(ReadyState.EnuReadyState.Success)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
@@ -404,15 +404,15 @@ Friend Class AU4x8703
         Try
             '1. Réalisation des testCompletes communs à l'AU
             Dim returnState As Client.Plugin.Base.AssignedUnit.ReadyState = APComponent.TestComplete.CommonTasks(Resources)
-            If returnState.ReadyState <> ReadyState.EnuReadyState.Success Then
+            If returnState.ReadyState <> ReadyState.EnuReadyState.Ok Then
 
                 ' A non-blocking warning still closes the files in the working and template
                 ' folders before the warning is returned. Any other non-success state returns
                 ' without closing them.
-                If returnState.ReadyState = ReadyState.EnuReadyState.WarningNotBlocking Then
+                If returnState.ReadyState = ReadyState.EnuReadyState.Ko Then
                     Dim closeState As ReadyState = APComponent.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     ' A failed close is returned in place of the warning.
-                    If (closeState.ReadyState <> ReadyState.EnuReadyState.Success) Then
+                    If (closeState.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                         TraceHelp.FinTrace(Me.[GetType]().ToString(), "TestComplete")
                         Return closeState
                     End If
@@ -423,7 +423,7 @@ Friend Class AU4x8703
 
             '2. Test de la validité du Mode Edition
             returnState = APComponent.PreTest.IsInEditMode(Resources)
-            If returnState.ReadyState <> ReadyState.EnuReadyState.Success Then
+            If returnState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.[GetType]().ToString(), cfunName)
                 Return returnState
             End If
@@ -435,7 +435,7 @@ Friend Class AU4x8703
             '' Fermer tous les fichiers supplémentaires
             Dim closeOtherFilesState As ReadyState = APComponent.TestComplete.CloseOtherFiles(Resources)
 
-            If closeOtherFilesState.ReadyState <> ReadyState.EnuReadyState.Success Then
+            If closeOtherFilesState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.[GetType]().ToString(), cfunName)
                 Return closeOtherFilesState
             End If
@@ -445,7 +445,7 @@ Friend Class AU4x8703
 
             ' A failure of this final close is returned instead of MyBase.TestComplete.
             returnState = APComponent.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-            If (returnState.ReadyState <> ReadyState.EnuReadyState.Success) Then
+            If (returnState.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.[GetType]().ToString(), cfunName)
                 Return returnState
             End If

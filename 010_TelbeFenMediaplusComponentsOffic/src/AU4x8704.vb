@@ -64,7 +64,7 @@ Friend Class AU4x8704
         Try
 
             res = My.Component.PreInit.IsValidApplication(Resources)
-            If Not res.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.DoIt Then
+            If Not res.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
 
@@ -261,7 +261,7 @@ Friend Class AU4x8704
         Try
 
             res = My.Component.PreTest.CommonTasks(Resources)
-            If Not res.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.DoIt Then
+            If Not res.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
 
@@ -274,7 +274,7 @@ Friend Class AU4x8704
 
             'Vérifie que le mode édition est actif
             res = My.Component.PreTest.IsInEditMode(Resources)
-            If Not res.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.DoIt Then
+            If Not res.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
 
@@ -284,7 +284,7 @@ Friend Class AU4x8704
 
             'Récupère le WorkBook actif (en DEV il sera actif), et s'il est différent du WorkBook de la consigne, il sera ouvert
             res = My.Component.PreTest.GetWorkBook(Resources, currentWorkBook, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If Not res.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.DoIt Then
+            If Not res.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
 
@@ -294,7 +294,7 @@ Friend Class AU4x8704
 
             'Vérifie que le WorkBook n'est pas visible ou actif
             res = My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
-            If Not res.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.DoIt Then
+            If Not res.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
 
@@ -304,7 +304,7 @@ Friend Class AU4x8704
 
             'Vérifie que le WorkBook est actif
             res = My.Component.PreTest.IsWorkBookActive(Resources, currentWorkBook)
-            If Not res.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.DoIt Then
+            If Not res.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
 
@@ -314,7 +314,7 @@ Friend Class AU4x8704
 
             'Vérifie le Nombre de Sheet
             res = My.Component.PreTest.IsSheetNumberOK(Resources, currentWorkBook, workbookManager.SheetsCount)
-            If Not res.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.DoIt Then
+            If Not res.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
 
@@ -324,7 +324,7 @@ Friend Class AU4x8704
 
             'Vérifie le noms des Sheets
             res = My.Component.PreTest.IsSheetsNameOK(Resources, currentWorkBook, workbookManager.SheetsNames)
-            If Not res.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.DoIt Then
+            If Not res.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
 
@@ -335,7 +335,7 @@ Friend Class AU4x8704
             'Vérifie que SHEET2 est actif
             res = My.Component.PreTest.IsSheetActive(Resources, CType(currentWorkBook.Sheets(2), Microsoft.Office.Interop.Excel.Worksheet))
             ' Once this passes, ActiveSheet used by IsValidCell below is the second sheet.
-            If Not res.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.DoIt Then
+            If Not res.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
 
@@ -345,7 +345,7 @@ Friend Class AU4x8704
 
             'Vérifie que la case "D8"  a été modifié
             res = My.Component.PreTest.IsCommentOK(Resources, currentWorkBook, workbookManager.CommentCells)
-            If Not res.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.DoIt Then
+            If Not res.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
 
@@ -355,7 +355,7 @@ Friend Class AU4x8704
 
             'Vérifie que les cellules C33:C77 existent
             res = My.Component.PreTest.IsValidCell(Resources, CType(currentWorkBook.ActiveSheet, Microsoft.Office.Interop.Excel.Worksheet), New String() {"C33:C77"})
-            If Not res.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.DoIt Then
+            If Not res.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
 
@@ -679,7 +679,7 @@ Friend Class AU4x8704
 
         TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Ok")
 
-        Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.DoIt)
+        Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -694,13 +694,13 @@ Friend Class AU4x8704
         Try
 
             res = My.Component.TestComplete.CommonTasks(Resources)
-            If Not res.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.DoIt Then
+            If Not res.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
-                If res.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Fail Then
+                If res.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
 
                     'Vérifie que les fichiers ne sont pas ouvert dans EXCEL
                     Dim reprise As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If Not reprise.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.DoIt Then
+                    If Not reprise.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                         TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                         Return reprise
@@ -717,7 +717,7 @@ Friend Class AU4x8704
 
             'Vérifie que le mode Edition n'est actif
             res = My.Component.PreTest.IsInEditMode(Resources)
-            If Not res.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.DoIt Then
+            If Not res.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
 
@@ -733,7 +733,7 @@ Friend Class AU4x8704
             'Fermer les autres documents si plusieurs Workbooks sont ouverts
             res = My.Component.TestComplete.CloseOtherFiles(Resources)
             ' Settings are restored only if closing the other files succeeded.
-            If Not res.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.DoIt Then
+            If Not res.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
 
@@ -747,7 +747,7 @@ Friend Class AU4x8704
             'Appel de la méthode CloseAllFilesInJalralorFolders() du composant TestComplete
             'Vérifie que les fichiers ne sont pas ouvert dans EXCEL
             res = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-            If Not res.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.DoIt Then
+            If Not res.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
 
@@ -1040,7 +1040,7 @@ Friend Class AU4x8704
         'Traitement post test
         TraceHelp.FinTrace(Me.GetType.ToString, nameFunction, response)
 
-        Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.DoIt)
+        Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 #End Region

@@ -103,7 +103,7 @@ Friend Class AU4x8705
             ' If the application is not ready, its state is returned as is and MyBase.PreInit
             ' is not called.
             Dim validApplication As AssignedUnit.ReadyState = My.Component.PreInit.IsValidApplication(Me.Resources)
-            If validApplication.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If validApplication.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return validApplication
             End If
@@ -140,16 +140,16 @@ Friend Class AU4x8705
 
         Tools.TraceHelp.DebutTrace(Me.GetType.ToString, "Init")
 
-        Dim fileInfo1 As Component.FileInfos
+        Dim fileInfo1 As Client.Plugin.Base.Component.FileInfos
 
         Try
 
             ' The source exercise file is copied into the working folder first; the Open below
             ' works on that copy, never on the source.
-            Dim folderInfos1 As New Component.FolderInfos With {.SourceFolder = Paths.SourceFilePath, .DestinationFolder = Paths(Me.Resources)}
-            fileInfo1 = New Component.FileInfos(Me.Resources.GetStringValue("File_SourceName_1"), Me.Resources.GetStringValue("File_DestinationName_1"))
+            Dim folderInfos1 As New Client.Plugin.Base.Component.FolderInfos With {.SourceFolder = Paths.SourceFilePath, .DestinationFolder = Paths(Me.Resources)}
+            fileInfo1 = New Client.Plugin.Base.Component.FileInfos(Me.Resources.GetStringValue("File_SourceName_1"), Me.Resources.GetStringValue("File_DestinationName_1"))
             folderInfos1.FileInfosList.Add(fileInfo1)
-            Component.FileSystem.FileCopy(folderInfos1)
+            Client.Plugin.Base.Component.FileSystem.FileCopy(folderInfos1)
 
             ' The path passed to Open is built from the same File_DestinationName_1 resource
             ' as the copy above, so it opens the file just copied.
@@ -266,7 +266,7 @@ Friend Class AU4x8705
             ' CommonTasks runs first; any non-Ready state stops PreTest at once and is
             ' returned to the caller.
             result = My.Component.PreTest.CommonTasks(Me.Resources)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
@@ -274,75 +274,75 @@ Friend Class AU4x8705
 
             ' The edit mode check must pass before the workbook is read.
             result = My.Component.PreTest.IsInEditMode(Me.Resources)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
             ' GetWorkBook fills workbook by reference, and every later check here uses it.
             result = My.Component.PreTest.GetWorkBook(Me.Resources, workbook, Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Paths)
 
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
             'Vérifie que le classeur est caché
             result = My.Component.PreTest.IsWorkBookHide(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1"))
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
 
             'Vérifie que le classeur est actif
             result = My.Component.PreTest.IsWorkBookActive(Me.Resources, workbook)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
 
             ' Vérifier le nombre de feuilles présentes
             result = My.Component.PreTest.IsSheetNumberOK(Me.Resources, workbook, workbookManager.SheetsCount)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
 
             ' Vérifier le nom des feuilles présentes
             result = My.Component.PreTest.IsSheetsNameOK(Me.Resources, workbook, workbookManager.SheetsNames)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
 
             'Vérifier que la feuille 3 est bien active
             result = My.Component.PreTest.IsSheetActive(Me.Resources, CType(workbook.Sheets(3), Microsoft.Office.Interop.Excel.Worksheet))
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
 
             ' Vérifier que le commentaire a été supprimé sur la cellule pointée
             result = My.Component.PreTest.IsCommentOK(Me.Resources, workbook, workbookManager.CommentCells)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
 
             ' Vérifier que la cellule pointée est bien : E7
             result = My.Component.PreTest.IsValidCell(Me.Resources, CType(workbook.Sheets(3), Microsoft.Office.Interop.Excel.Worksheet), New String() {"E7"})
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
 
             ' Vérifier Que le type de la celule sélectionnée est un "double"
             result = My.Component.PreTest.TypeCellsOk(Me.Resources, CType(workbook.Sheets(3), Microsoft.Office.Interop.Excel.Worksheet), {"E7"}, "Double", False)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
             ' Vérifier qu'il n'y a eu aucune modification de valeur dans la cellule E7 
             result = My.Component.PreTest.HasModifiedCells(Me.Resources, CType(workbook.Sheets(3), Microsoft.Office.Interop.Excel.Worksheet), workbookManager.CellsReferenceFormula, My.Component.PreTest.ValueType.FORMULA)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
@@ -384,7 +384,7 @@ Friend Class AU4x8705
         Dim formuleNonTraduiteEnFrancais As String = String.Empty
         Dim formuleTraduiteEnFrancais As String = String.Empty
 
-        result = New Editions.Mediaplus.Client.Plugin.Interfaces.AssignedUnit.Result
+        result = New Client.Plugin.Interfaces.AssignedUnit.Result
 
         Tools.TraceHelp.DebutTrace(Me.GetType.ToString, "Test")
 
@@ -407,7 +407,7 @@ Friend Class AU4x8705
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
                 ' Ready is returned even on a wrong answer; failure is carried by the score
                 ' and message, not by the ready state.
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Vérification que la formule écrite ne génère pas d'erreur
@@ -415,7 +415,7 @@ Friend Class AU4x8705
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_G")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_G")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Traduction de la formule saisie par l'opérateur en français
@@ -429,14 +429,14 @@ Friend Class AU4x8705
                 result.Message = Me.Resources.GetStringValue("Html_Response_F")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_F")
                 result.Score = 0
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             'Vérification des valeurs saisis dans la formule
             If (formuleNonTraduiteEnFrancais.ToLower.IndexOf("600") = -1 Or formuleNonTraduiteEnFrancais.ToLower.IndexOf("1200") = -1) Then
                 result.Message = Me.Resources.GetStringValue("Html_Response_E")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_E")
                 result.Score = 0
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'Vérifier les valeurs
@@ -448,7 +448,7 @@ Friend Class AU4x8705
                 ' The message was already set by isTextConditionOK, so only the score is
                 ' cleared here.
                 result.Score = 0
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'Saisir la valeur de test dans la cellule E7
@@ -456,7 +456,7 @@ Friend Class AU4x8705
             'Codes Erreur Pour vérification du test de la formule de turnover
             If isTextConditionOK(cellE7, cellE9, result) = False Then
                 result.Score = 0
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'Saisir la valeur de test dans la cellule E7
@@ -464,7 +464,7 @@ Friend Class AU4x8705
             'Codes Erreur Pour vérification du test de la formule de turnover
             If isTextConditionOK(cellE7, cellE9, result) = False Then
                 result.Score = 0
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Renvoyer la bonne réponse
@@ -490,7 +490,7 @@ Friend Class AU4x8705
 
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
 
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -567,13 +567,13 @@ Friend Class AU4x8705
         Try
 
             result = My.Component.TestComplete.CommonTasks(Me.Resources)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On StopError the exercise files are closed before the original state is
                 ' returned. If closing fails, its own state is returned instead.
-                If result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.StopError Then
+                If result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     'Fermer tous les fichiers Excel present dans le repertoire d'Exercice commencant par 0,P,A
                     Dim result2 As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)
-                    If result2.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                    If result2.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return result2
                     End If
@@ -583,7 +583,7 @@ Friend Class AU4x8705
             End If
             ' Checked again before the working file is saved and closed below.
             result = My.Component.PreTest.IsInEditMode(Me.Resources)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return result
             End If
@@ -591,7 +591,7 @@ Friend Class AU4x8705
             My.Component.TestComplete.CloseWorkingFile(Me.Resources, 1, True)
             'Fermer tous les documents Word ouverts ; lancement de LibereMemo
             result = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return result
             End If
@@ -601,7 +601,7 @@ Friend Class AU4x8705
 
             'Fermer tous les fichiers Excel present dans le repertoire d'Exercice commencant par 0,P,A
             result = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return result
             End If

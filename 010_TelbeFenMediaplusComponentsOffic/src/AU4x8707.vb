@@ -98,7 +98,7 @@ Friend Class AU4x8707
         Try
             'vérification de l'application
             Dim ready As ReadyState = My.Component.PreInit.IsValidApplication(Me.Resources)
-            If ready.ReadyState <> ReadyState.EnuReadyState.Run Then
+            If ready.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return ready
             End If
@@ -262,7 +262,7 @@ Friend Class AU4x8707
             ' Each check returns the first state that is not Run and skips the checks after it, so
             ' their order decides which message the learner sees.
             retCode = My.Component.PreTest.CommonTasks(Resources)
-            If retCode.ReadyState <> ReadyState.EnuReadyState.Run Then
+            If retCode.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return retCode
             End If
@@ -270,80 +270,80 @@ Friend Class AU4x8707
             ApplicationManager.Activate()
 
             retCode = My.Component.PreTest.IsInEditMode(Me.Resources)
-            If retCode.ReadyState <> ReadyState.EnuReadyState.Run Then
+            If retCode.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return retCode
             End If
 
             'récupération du classeur
             retCode = My.Component.PreTest.GetWorkBook(Resources, xlBook, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If retCode.ReadyState <> ReadyState.EnuReadyState.Run Then
+            If retCode.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return retCode
             End If
             'vérifie que la fenêtre associée au classeur n'est pas masquée
             retCode = My.Component.PreTest.IsWorkBookHide(Me.Resources, Resources.GetStringValue("File_DestinationName_1"))
-            If retCode.ReadyState <> ReadyState.EnuReadyState.Run Then
+            If retCode.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return retCode
             End If
 
             'vérifie que le classeur est actif
             retCode = My.Component.PreTest.IsWorkBookActive(Resources, xlBook)
-            If retCode.ReadyState <> ReadyState.EnuReadyState.Run Then
+            If retCode.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return retCode
             End If
 
             'vérifie le nombre de feuilles
             retCode = My.Component.PreTest.IsSheetNumberOK(Resources, xlBook, workbookManager.SheetsCount)
-            If retCode.ReadyState <> ReadyState.EnuReadyState.Run Then
+            If retCode.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return retCode
             End If
 
             'vérifie les noms des feuilles
             retCode = My.Component.PreTest.IsSheetsNameOK(Resources, xlBook, workbookManager.SheetsNames)
-            If retCode.ReadyState <> ReadyState.EnuReadyState.Run Then
+            If retCode.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return retCode
             End If
 
             retCode = My.Component.PreTest.IsSheetActive(Me.Resources, CType(xlBook.Sheets(3), Worksheet))
-            If retCode.ReadyState <> ReadyState.EnuReadyState.Run Then
+            If retCode.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return retCode
             End If
 
             'vérifie les commentaires
             retCode = My.Component.PreTest.IsCommentOK(Me.Resources, xlBook, workbookManager.CommentCells)
-            If retCode.ReadyState <> ReadyState.EnuReadyState.Run Then
+            If retCode.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return retCode
             End If
 
             'step 1: vérifie que les cellules ne sont pas vides
             retCode = My.Component.PreTest.IsEmptyCell(Resources, CType(xlBook.Sheets(3), Worksheet), "B4:D6")
-            If retCode.ReadyState <> ReadyState.EnuReadyState.Run Then
+            If retCode.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return retCode
             End If
             'step 2: vérifie que les valeurs sont OK
             retCode = My.Component.PreTest.IsValidCell(Resources, CType(xlBook.Sheets(3), Worksheet), "B4:D6")
-            If retCode.ReadyState <> ReadyState.EnuReadyState.Run Then
+            If retCode.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return retCode
             End If
             'step 3: vérifie que les types sont OK
             retCode = My.Component.PreTest.TypeCellsOk(Resources, CType(xlBook.Sheets(3), Worksheet), New String() {"B4:D6"}, "Double", False)
-            If retCode.ReadyState <> ReadyState.EnuReadyState.Run Then
+            If retCode.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return retCode
             End If
 
             'vérifie que les cellules n'ont pas été modifiées
             retCode = My.Component.PreTest.HasModifiedCells(Me.Resources, CType(xlBook.Sheets(3), Worksheet), workbookManager.CellsReferenceValue, My.Component.PreTest.ValueType.NUMERIC)
-            If retCode.ReadyState <> ReadyState.EnuReadyState.Run Then
+            If retCode.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return retCode
             End If
@@ -398,7 +398,7 @@ Friend Class AU4x8707
                     TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_SRF")
                     ' A wrong answer is a normal outcome with Score 0, so Run is returned and
                     ' nothing is thrown.
-                    Return New ReadyState(ReadyState.EnuReadyState.Run)
+                    Return New ReadyState(ReadyState.EnuReadyState.Ok)
                 End If
             Next
 
@@ -409,7 +409,7 @@ Friend Class AU4x8707
                     result.Score = 0
                     result.Message = Resources.GetStringValue("Html_Response_B")
                     TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
-                    Return New ReadyState(ReadyState.EnuReadyState.Run)
+                    Return New ReadyState(ReadyState.EnuReadyState.Ok)
                 End If
             Next
 
@@ -419,7 +419,7 @@ Friend Class AU4x8707
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_C")
-                Return New ReadyState(ReadyState.EnuReadyState.Run)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             xlRngTmp = xlSheet.Range("B4:D6")
@@ -441,7 +441,7 @@ Friend Class AU4x8707
                     result.Score = 0
                     result.Message = Resources.GetStringValue("Html_Response_D")
                     TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_D")
-                    Return New ReadyState(ReadyState.EnuReadyState.Run)
+                    Return New ReadyState(ReadyState.EnuReadyState.Ok)
                 End If
             Next
 
@@ -466,7 +466,7 @@ Friend Class AU4x8707
         End Try
 
         TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
-        Return New ReadyState(ReadyState.EnuReadyState.Run)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
     End Function
 
     ''' <summary>
@@ -487,12 +487,12 @@ Friend Class AU4x8707
             'vérifier si fenêtre intégrée, si elle est active
             retCode = My.Component.TestComplete.CommonTasks(Resources)
 
-            If retCode.ReadyState <> ReadyState.EnuReadyState.Run Then
+            If retCode.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' On Cancel the folders are still closed. If that close fails, its code is
                 ' returned instead of the Cancel.
-                If retCode.ReadyState = ReadyState.EnuReadyState.Cancel Then
+                If retCode.ReadyState = ReadyState.EnuReadyState.Ko Then
                     Dim closeCode As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If closeCode.ReadyState <> ReadyState.EnuReadyState.Run Then
+                    If closeCode.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return closeCode
                     End If
@@ -504,7 +504,7 @@ Friend Class AU4x8707
             ' This check is repeated because the learner can enter a cell again after PreTest; the
             ' closing calls below run only when it returns Run.
             retCode = My.Component.PreTest.IsInEditMode(Me.Resources)
-            If retCode.ReadyState <> ReadyState.EnuReadyState.Run Then
+            If retCode.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return retCode
             End If
@@ -514,7 +514,7 @@ Friend Class AU4x8707
 
             'ferme tous les fichiers autres que les documents du répertoire de travail
             retCode = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If retCode.ReadyState <> ReadyState.EnuReadyState.Run Then
+            If retCode.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return retCode
             End If
@@ -523,7 +523,7 @@ Friend Class AU4x8707
             My.Component.TestComplete.RestoreUserParameters(Me.userParameters)
 
             retCode = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-            If retCode.ReadyState <> ReadyState.EnuReadyState.Run Then
+            If retCode.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return retCode
             End If

@@ -73,7 +73,7 @@ Friend Class AU4x8708
             ' Vérification de l'application active ( fichier ouvert )
             lor_readyState = My.Component.PreInit.IsValidApplication(Resources)
 
-            If lor_readyState.ReadyState <> EnuReadyState.Play Then
+            If lor_readyState.ReadyState <> EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return lor_readyState
             End If
@@ -275,7 +275,7 @@ Friend Class AU4x8708
             'vérification que l'évaluation soit activée pour l'AU
             lo_ReadyState = My.Component.PreTest.CommonTasks(Resources)
 
-            If lo_ReadyState.ReadyState <> EnuReadyState.Play Then
+            If lo_ReadyState.ReadyState <> EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return lo_ReadyState
             End If
@@ -286,7 +286,7 @@ Friend Class AU4x8708
             'Vérification  que l'on est bien n mode édition - PreTest 7
             lo_ReadyState = My.Component.PreTest.IsInEditMode(Resources)
 
-            If lo_ReadyState.ReadyState <> EnuReadyState.Play Then
+            If lo_ReadyState.ReadyState <> EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return lo_ReadyState
             End If
@@ -296,14 +296,14 @@ Friend Class AU4x8708
 
             ' GetWorkBook fills lo_Workbook by reference. The checks below use it, so they
             ' must stay after that call.
-            If lo_ReadyState.ReadyState <> EnuReadyState.Play Then
+            If lo_ReadyState.ReadyState <> EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return lo_ReadyState
             End If
 
             ''''''''''''Vérification que le classeur  n'est pas caché - PT_AU02
             lo_ReadyState = My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
-            If lo_ReadyState.ReadyState <> EnuReadyState.Play Then
+            If lo_ReadyState.ReadyState <> EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return lo_ReadyState
             End If
@@ -311,14 +311,14 @@ Friend Class AU4x8708
 
             'Vérifier que ce classeur est actif
             lo_ReadyState = My.Component.PreTest.IsWorkBookActive(Resources, lo_Workbook)
-            If lo_ReadyState.ReadyState <> EnuReadyState.Play Then
+            If lo_ReadyState.ReadyState <> EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return lo_ReadyState
             End If
 
             'nombre de feuilles dans le classeur
             lo_ReadyState = My.Component.PreTest.IsSheetNumberOK(Resources, lo_Workbook, wbManager.SheetsCount)
-            If lo_ReadyState.ReadyState <> EnuReadyState.Play Then
+            If lo_ReadyState.ReadyState <> EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return lo_ReadyState
             End If
@@ -326,7 +326,7 @@ Friend Class AU4x8708
             'la presence des noms des feuilles dans le classeur
             lo_ReadyState = My.Component.PreTest.IsSheetsNameOK(Resources, lo_Workbook, wbManager.SheetsNames)
 
-            If lo_ReadyState.ReadyState <> EnuReadyState.Play Then
+            If lo_ReadyState.ReadyState <> EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return lo_ReadyState
             End If
@@ -334,7 +334,7 @@ Friend Class AU4x8708
             '' Verifier la présence des commentaires dans les cellules
             lo_ReadyState = My.Component.PreTest.IsCommentOK(Resources, lo_Workbook, wbManager.CommentCells)
 
-            If lo_ReadyState.ReadyState <> EnuReadyState.Play Then
+            If lo_ReadyState.ReadyState <> EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return lo_ReadyState
             End If
@@ -344,7 +344,7 @@ Friend Class AU4x8708
 
             lo_ReadyState = My.Component.PreTest.IsValidCell(Resources, lo_Workbook.Sheets(3), {"E4:E6"})
 
-            If lo_ReadyState.ReadyState <> EnuReadyState.Play Then
+            If lo_ReadyState.ReadyState <> EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return lo_ReadyState
             End If
@@ -353,7 +353,7 @@ Friend Class AU4x8708
             ' InitComplete, so those keys and this range must stay in step.
             lo_ReadyState = My.Component.PreTest.HasModifiedCells(Of String, Double)(Resources, lo_Workbook.Sheets(3), wbManager.CellsReferenceValue, My.Component.PreTest.ValueType.NUMERIC)
 
-            If lo_ReadyState.ReadyState <> EnuReadyState.Play Then
+            If lo_ReadyState.ReadyState <> EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return lo_ReadyState
@@ -422,7 +422,7 @@ Friend Class AU4x8708
                     result.Message = Resources.GetStringValue("Html_Response_A")
                     ' Every graded outcome, pass or fail, returns Play. The verdict travels in
                     ' result, and only an unexpected error leaves through an exception.
-                    Return New ReadyState(EnuReadyState.Play)
+                    Return New ReadyState(EnuReadyState.Ok)
                 End If
 
 
@@ -443,7 +443,7 @@ Friend Class AU4x8708
                     result.Score = ResultScore.Fail
                     result.Message = Resources.GetStringValue("Html_Response_B")
                     TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                    Return New ReadyState(EnuReadyState.Play)
+                    Return New ReadyState(EnuReadyState.Ok)
                 End If
 
 
@@ -454,7 +454,7 @@ Friend Class AU4x8708
                     result.Score = ResultScore.Fail
                     result.Message = Resources.GetStringValue("Html_Response_SRF")
                     TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                    Return New ReadyState(EnuReadyState.Play)
+                    Return New ReadyState(EnuReadyState.Ok)
                 End If
 
             Next
@@ -472,7 +472,7 @@ Friend Class AU4x8708
                     result.Score = ResultScore.Fail
                     result.Message = Resources.GetStringValue("Html_Response_B")
                     TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                    Return New ReadyState(EnuReadyState.Play)
+                    Return New ReadyState(EnuReadyState.Ok)
                 End If
 
             Next
@@ -502,7 +502,7 @@ Friend Class AU4x8708
 
 
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New ReadyState(EnuReadyState.Play)
+        Return New ReadyState(EnuReadyState.Ok)
 
     End Function
 
@@ -523,15 +523,15 @@ Friend Class AU4x8708
             ''''''''''''Vérification que l'évaluation soit bien sélectionnée et que l'activité soit en mode évaluation
             lor_ReadyState = My.Component.TestComplete.CommonTasks(Resources)
 
-            If lor_ReadyState.ReadyState <> EnuReadyState.Play Then
+            If lor_ReadyState.ReadyState <> EnuReadyState.Ok Then
 
                 'Fermer le classeur EninfoEvaluation.xlsx si existant ou autre classeur ouvert sans sauvegarder de JalralorInfoEvaluation.xlsx
 
-                If lor_ReadyState.ReadyState = EnuReadyState.Runnable Then
+                If lor_ReadyState.ReadyState = EnuReadyState.Ko Then
                     ' Only Runnable triggers closing the files in the product folders. Any
                     ' other state that is not Play is returned without closing anything.
                     Dim lor_ReadyStateCloseFile = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If lor_ReadyStateCloseFile.ReadyState <> EnuReadyState.Play Then
+                    If lor_ReadyStateCloseFile.ReadyState <> EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return lor_ReadyStateCloseFile
                     End If
@@ -545,7 +545,7 @@ Friend Class AU4x8708
             ''''''''Vérification  que l'on est bien n mode édition
             lor_ReadyState = My.Component.PreTest.IsInEditMode(Resources)
 
-            If lor_ReadyState.ReadyState <> EnuReadyState.Play Then
+            If lor_ReadyState.ReadyState <> EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return lor_ReadyState
             End If
@@ -559,7 +559,7 @@ Friend Class AU4x8708
             lor_ReadyState = My.Component.TestComplete.CloseOtherFiles(Resources)
             ' A failure here returns before the user's settings are restored and before the
             ' folder files are closed below.
-            If lor_ReadyState.ReadyState <> EnuReadyState.Play Then
+            If lor_ReadyState.ReadyState <> EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return lor_ReadyState
@@ -572,7 +572,7 @@ Friend Class AU4x8708
 
             ' fermer fichier EninfoEvaluation.xls
             lor_ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-            If lor_ReadyState.ReadyState <> EnuReadyState.Play Then
+            If lor_ReadyState.ReadyState <> EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return lor_ReadyState
             End If

@@ -39,7 +39,7 @@ Friend Class AU4x8711
             Dim objApplication As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.PreInit.IsValidApplication(Me.Resources)
             ' A non-OK state goes back to the caller unchanged, so the caller sees the reason
             ' from the validity check itself.
-            If objApplication.ReadyState <> AssignedUnit.ReadyState.enuReadyState.OK Then
+            If objApplication.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return objApplication
             End If
@@ -93,7 +93,7 @@ Friend Class AU4x8711
         Try
 
             'Copy files from source folder to destination folder 
-            Dim objFolderInfos As New Client.Plugin.Base.Component.FolderInfos() With {.SourceFolder = Me.Paths.SourceFilePath, .DestinationFolder = Me.Paths.Folder(Me.Resources)}
+            Dim objFolderInfos As New Client.Plugin.Base.Component.FolderInfos() With {.SourceFolder = Me.Paths.SourceFilePath, .DestinationFolder = Me.Paths.WorkingFolder(Me.Resources)}
             ' PreTest finds the workbook through the same File_DestinationName_1 key, so the
             ' two must keep naming the same file.
             objFileInfos = New Client.Plugin.Base.Component.FileInfos(Me.Resources.GetStringValue("File_SourceName_1"), Me.Resources.GetStringValue("File_DestinationName_1"))
@@ -108,7 +108,7 @@ Friend Class AU4x8711
             If IsNothing(objworkbook) = False Then My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Microsoft.Office.Interop.Excel.XlWindowState.xlMaximized
 
             'final tasks
-            My.Component.Init.FinalTasks(Me.Paths.Folder(Me.Resources))
+            My.Component.Init.FinalTasks(Me.Paths.WorkingFolder(Me.Resources))
 
         Catch ewae As WindowsApplicationException
             Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "Init")
@@ -216,7 +216,7 @@ Friend Class AU4x8711
         Try
             'Get common conditions result before starting the assigned unit
             objAdmState = My.Component.PreTest.CommonTasks(Me.Resources)
-            If objAdmState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.OK Then
+            If objAdmState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return objAdmState
             End If
@@ -226,70 +226,70 @@ Friend Class AU4x8711
 
             'Check if app has been launched at initial conditions (not in edit mode and no modal windows)
             objAdmState = My.Component.PreTest.IsInEditMode(Me.Resources)
-            If objAdmState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.OK Then
+            If objAdmState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return objAdmState
             End If
 
             'Get Workbook
             objAdmState = My.Component.PreTest.GetWorkBook(Me.Resources, objExcelWorkbook, Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Me.Paths)
-            If objAdmState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.OK Then
+            If objAdmState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return objAdmState
             End If
 
             'Check if workBook is visible
             objAdmState = My.Component.PreTest.IsWorkBookHide(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1"))
-            If objAdmState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.OK Then
+            If objAdmState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return objAdmState
             End If
 
             'Check if WorkBook is Active
             objAdmState = My.Component.PreTest.IsWorkBookActive(Me.Resources, objExcelWorkbook)
-            If objAdmState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.OK Then
+            If objAdmState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return objAdmState
             End If
 
             'Verify sheet Number
             objAdmState = My.Component.PreTest.IsSheetNumberOK(Me.Resources, objExcelWorkbook, workbookManager.SheetsCount)
-            If objAdmState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.OK Then
+            If objAdmState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return objAdmState
             End If
 
             'Verify sheet Names
             objAdmState = My.Component.PreTest.IsSheetsNameOK(Me.Resources, objExcelWorkbook, workbookManager.SheetsNames)
-            If objAdmState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.OK Then
+            If objAdmState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return objAdmState
             End If
 
             'Check if comments cells contains right comment text
             objAdmState = My.Component.PreTest.IsCommentOK(Me.Resources, objExcelWorkbook, workbookManager.CommentCells)
-            If objAdmState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.OK Then
+            If objAdmState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return objAdmState
             End If
 
             'Check if authorized cells are protected
             objAdmState = My.Component.PreTest.IsValidCell(Me.Resources, CType(objExcelWorkbook.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet), {"H4", "B7:I7", "A8:A17"})
-            If objAdmState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.OK Then
+            If objAdmState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return objAdmState
             End If
 
             'Check if formules are modified
             objAdmState = My.Component.PreTest.HasModifiedCells(Me.Resources, CType(objExcelWorkbook.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet), workbookManager.CellsReferenceFormula, My.Component.PreTest.ValueType.FORMULA)
-            If objAdmState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.OK Then
+            If objAdmState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return objAdmState
             End If
 
             'Check cell type
             objAdmState = My.Component.PreTest.TypeCellsOk(Me.Resources, CType(objExcelWorkbook.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet), {"B7:I7", "A8:A17"}, "Double", False)
-            If objAdmState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.OK Then
+            If objAdmState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return objAdmState
             End If
@@ -358,7 +358,7 @@ Friend Class AU4x8711
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_SRF")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_SRF")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.Ok)
             End If
 
             'Check whether the cell contains error
@@ -366,7 +366,7 @@ Friend Class AU4x8711
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_B")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.Ok)
             End If
 
             'Simplify formula sign
@@ -380,7 +380,7 @@ Friend Class AU4x8711
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_C")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.Ok)
             End If
 
             'Range source
@@ -391,7 +391,7 @@ Friend Class AU4x8711
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_D")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_D")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.Ok)
             End If
 
             ' The expected function name depends on the UI language. It is uppercased before
@@ -404,7 +404,7 @@ Friend Class AU4x8711
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_D")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_D")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.Ok)
             End If
 
             'Check if formula (cell B8) call the right cell
@@ -412,7 +412,7 @@ Friend Class AU4x8711
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_E")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_E")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.Ok)
             End If
 
             'Check if formula (cell B8) end the right end
@@ -420,7 +420,7 @@ Friend Class AU4x8711
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_F")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_F")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.Ok)
             End If
 
             'Range destination
@@ -431,7 +431,7 @@ Friend Class AU4x8711
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_G")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_G")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.Ok)
             End If
 
 
@@ -459,7 +459,7 @@ Friend Class AU4x8711
         End Try
 
         Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.OK)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.Ok)
 
     End Function
 
@@ -478,14 +478,14 @@ Friend Class AU4x8711
         Try
             'Get common tasks
             Dim objAdmState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Me.Resources)
-            If objAdmState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.OK Then
+            If objAdmState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
 
                 ' After an application error, files in the working and template folders are
                 ' closed before the error is returned. If that closing fails, its state is
                 ' returned instead.
-                If objAdmState.ReadyState = AssignedUnit.ReadyState.enuReadyState.ApplicationError Then
-                    Dim stateCloseAllFilesInJalralorFolders As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.Folder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-                    If stateCloseAllFilesInJalralorFolders.ReadyState <> AssignedUnit.ReadyState.enuReadyState.OK Then
+                If objAdmState.ReadyState = AssignedUnit.ReadyState.enuReadyState.Ko Then
+                    Dim stateCloseAllFilesInJalralorFolders As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+                    If stateCloseAllFilesInJalralorFolders.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                         Return stateCloseAllFilesInJalralorFolders
                     End If
@@ -496,7 +496,7 @@ Friend Class AU4x8711
 
             'Check if app has been launched at initial conditions (not in edit mode and no modal windows)
             objAdmState = My.Component.PreTest.IsInEditMode(Me.Resources)
-            If objAdmState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.OK Then
+            If objAdmState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return objAdmState
             End If
@@ -506,7 +506,7 @@ Friend Class AU4x8711
 
             'close other files
             objAdmState = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If objAdmState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.OK Then
+            If objAdmState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return objAdmState
             End If
@@ -515,8 +515,8 @@ Friend Class AU4x8711
             My.Component.TestComplete.RestoreUserParameters(userParameters)
 
             'Close all files in the working folders
-            objAdmState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.Folder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-            If objAdmState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.OK Then
+            objAdmState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+            If objAdmState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return objAdmState
             End If

@@ -78,7 +78,7 @@ Friend Class AU4x8712 : Inherits AssignedUnitModel
             ' If the application is not valid, its state is returned before the common tasks
             ' run and before any user settings are saved.
             Dim readyState = My.Component.PreInit.IsValidApplication(Me.Resources)
-            If readyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.RS_CONTINUE Then
+            If readyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' FinTrace is called on every exit path, so each DebutTrace gets a matching
                 ' end whatever way the method leaves.
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
@@ -269,7 +269,7 @@ Friend Class AU4x8712 : Inherits AssignedUnitModel
             ReadyState = My.Component.PreTest.CommonTasks(Me.Resources)
             ' Each PreTest check returns its own non-continue state at once. Later checks
             ' therefore only run on a workbook that passed the earlier ones.
-            If ReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.RS_CONTINUE Then
+            If ReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return ReadyState
             End If
@@ -277,7 +277,7 @@ Friend Class AU4x8712 : Inherits AssignedUnitModel
             My.Component.ApplicationManager.Activate()
 
             ReadyState = My.Component.PreTest.IsInEditMode(Me.Resources)
-            If ReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.RS_CONTINUE Then
+            If ReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return ReadyState
             End If
@@ -285,43 +285,43 @@ Friend Class AU4x8712 : Inherits AssignedUnitModel
             ' This opens the same working file path that Init opened, located through the
             ' destination file name resource.
             ReadyState = My.Component.PreTest.GetWorkBook(Me.Resources, TargetFile, Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Me.Paths)
-            If ReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.RS_CONTINUE Then
+            If ReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return ReadyState
             End If
 
             ReadyState = My.Component.PreTest.IsWorkBookHide(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1"))
-            If ReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.RS_CONTINUE Then
+            If ReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return ReadyState
             End If
 
             ReadyState = My.Component.PreTest.IsWorkBookActive(Me.Resources, TargetFile)
-            If ReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.RS_CONTINUE Then
+            If ReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return ReadyState
             End If
 
             ReadyState = My.Component.PreTest.IsSheetNumberOK(Me.Resources, TargetFile, Me.workbookManager.SheetsCount)
-            If ReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.RS_CONTINUE Then
+            If ReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return ReadyState
             End If
 
             ReadyState = My.Component.PreTest.IsSheetsNameOK(Me.Resources, TargetFile, Me.workbookManager.SheetsNames)
-            If ReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.RS_CONTINUE Then
+            If ReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return ReadyState
             End If
 
             ReadyState = My.Component.PreTest.IsCommentOK(Me.Resources, TargetFile, Me.workbookManager.CommentCells)
-            If ReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.RS_CONTINUE Then
+            If ReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return ReadyState
             End If
 
             ReadyState = My.Component.PreTest.IsValidCell(Me.Resources, TargetFile.Sheets(1), New String(0) {"D5:D6"})
-            If ReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.RS_CONTINUE Then
+            If ReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return ReadyState
             End If
@@ -329,7 +329,7 @@ Friend Class AU4x8712 : Inherits AssignedUnitModel
             ' D5 and D6 must still hold the numbers recorded in InitComplete, so changed input
             ' cells stop the run here instead of reaching Test and getting scored.
             ReadyState = My.Component.PreTest.HasModifiedCells(Of String, Double)(Me.Resources, TargetFile.Sheets(1), Me.workbookManager.CellsReferenceValue, My.Component.PreTest.ValueType.NUMERIC)
-            If ReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.RS_CONTINUE Then
+            If ReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return ReadyState
             End If
@@ -396,7 +396,7 @@ Friend Class AU4x8712 : Inherits AssignedUnitModel
                 result.Score = 0
                 result.Message = MyBase.Resources.GetStringValue("Html_Response_A")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_A")
-                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.RS_CONTINUE)
+                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Vérifie que la cellule ne possède pas d'erreur de formule (#### ; #VALEUR un espace ajouté pour cette définition ; #DIV0 /0 ; #NOM ...).
@@ -404,7 +404,7 @@ Friend Class AU4x8712 : Inherits AssignedUnitModel
                 result.Score = 0
                 result.Message = MyBase.Resources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
-                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.RS_CONTINUE)
+                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Excel hands numeric cells back as Double, while text and dates come back as
@@ -415,7 +415,7 @@ Friend Class AU4x8712 : Inherits AssignedUnitModel
                 result.Score = 0
                 result.Message = MyBase.Resources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_SRF")
-                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.RS_CONTINUE)
+                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             result.Score = 100
@@ -442,7 +442,7 @@ Friend Class AU4x8712 : Inherits AssignedUnitModel
         End Try
 
         TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
-        Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.RS_CONTINUE)
+        Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
@@ -453,15 +453,15 @@ Friend Class AU4x8712 : Inherits AssignedUnitModel
 
             Dim ReadyState As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Me.Resources)
 
-            If (ReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.RS_CONTINUE) Then
+            If (ReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 
                 ' Only RS_STOP closes every file in the working and template folders before
                 ' leaving. If that closing fails, its state is returned instead. Other
                 ' non-continue states return without closing anything.
-                If (ReadyState.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.RS_STOP) Then
+                If (ReadyState.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko) Then
 
                     Dim closeState As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-                    If (closeState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.RS_CONTINUE) Then
+                    If (closeState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return closeState
                     End If
@@ -473,7 +473,7 @@ Friend Class AU4x8712 : Inherits AssignedUnitModel
             End If
 
             ReadyState = My.Component.PreTest.IsInEditMode(Me.Resources)
-            If ReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.RS_CONTINUE Then
+            If ReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return ReadyState
             End If
@@ -483,7 +483,7 @@ Friend Class AU4x8712 : Inherits AssignedUnitModel
             My.Component.TestComplete.CloseWorkingFile(Me.Resources, 1, True)
             ReadyState = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
 
-            If ReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.RS_CONTINUE Then
+            If ReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return ReadyState
             End If
@@ -493,7 +493,7 @@ Friend Class AU4x8712 : Inherits AssignedUnitModel
             My.Component.TestComplete.RestoreUserParameters(Me.userParameters)
 
             ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-            If (ReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.RS_CONTINUE) Then
+            If (ReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return ReadyState
             End If

@@ -91,7 +91,7 @@ Class AU4x8713
         Try
             ' Vérifie si l'application est valide
             Dim result As AssignedUnit.ReadyState = My.Component.PreInit.IsValidApplication(Resources)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyYes Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return result
             End If
@@ -105,7 +105,7 @@ Class AU4x8713
             result = My.Component.PreInit.HasSolver(Resources)
             ' userParameters is assigned only after this check passes. If PreInit returns
             ' here, it stays Nothing for RestoreUserParameters in TestComplete.
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyYes Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return result
             End If
 
@@ -144,7 +144,7 @@ Class AU4x8713
             'FileCopy
             Dim tmpFolderInfos As New FolderInfos
             tmpFolderInfos.SourceFolder = Paths.SourceFilePath
-            tmpFolderInfos.DestinationFolder = Paths.TempFolder(Me.Resources)
+            tmpFolderInfos.DestinationFolder = Paths.WorkingFolder(Me.Resources)
 
             ' Dictionnaire de clé-valeur contenant les fichiers à copier
             tmpFileInfos = New FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
@@ -168,7 +168,7 @@ Class AU4x8713
             End If
 
             ' Effectue des tâches intermédiaires dans le cadre d' initialisation
-            My.Component.Init.FinalTasks(Paths.TempFolder(Resources))
+            My.Component.Init.FinalTasks(Paths.WorkingFolder(Resources))
 
         Catch tmpException As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
@@ -297,7 +297,7 @@ Class AU4x8713
             result = My.Component.PreTest.CommonTasks(Resources)
             ' Each check returns the first state that is not ReadyYes, so the order decides
             ' which problem is reported.
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyYes Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return result
             End If
@@ -308,7 +308,7 @@ Class AU4x8713
             ' The application is activated first so that edit mode is checked on the running
             ' Excel instance.
             result = My.Component.PreTest.IsInEditMode(Resources)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyYes Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return result
             End If
@@ -317,7 +317,7 @@ Class AU4x8713
             result = My.Component.PreTest.GetWorkBook(Resources, workBook, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
             ' GetWorkBook fills workBook by reference, and every later check uses it, so it
             ' must stay before them.
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyYes Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return result
             End If
@@ -325,35 +325,35 @@ Class AU4x8713
             ' Uses the same resource key as Init, so the workbook is found under the same file
             ' name that was copied and opened.
             result = My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyYes Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return result
             End If
 
             ' Test reads ActiveWorkbook, so the working file must be active before scoring.
             result = My.Component.PreTest.IsWorkBookActive(Resources, workBook)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyYes Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return result
             End If
 
             ' Vérifie si le nombre de feuille du classeur de travail est cohérent avec ce qu'on attend
             result = My.Component.PreTest.IsSheetNumberOK(Resources, workBook, workbookManager.SheetsCount)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyYes Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return result
             End If
 
             ' Vérifie si le nom de certaine feuille est cohérent
             result = My.Component.PreTest.IsSheetsNameOK(Resources, workBook, workbookManager.SheetsNames)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyYes Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return result
             End If
 
             ' Vérifie si certain commentaires existe
             result = My.Component.PreTest.IsCommentOK(Resources, workBook, workbookManager.CommentCells)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyYes Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return result
             End If
@@ -362,7 +362,7 @@ Class AU4x8713
             result = My.Component.PreTest.HasModifiedCells(Resources, workBook.Sheets.Item(1), workbookManager.CellsReferenceFormula, My.Component.PreTest.ValueType.FORMULA)
             ' Sheet 1 is the sheet whose D8 formula InitComplete recorded. The check passes
             ' only if that formula has changed.
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyYes Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return result
             End If
@@ -412,7 +412,7 @@ Class AU4x8713
                 ' ReadyYes, so only exceptions report a failure to run.
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_SRF")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyYes)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             result.Score = 100
@@ -432,7 +432,7 @@ Class AU4x8713
 
         End Try
         TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyYes)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     ''' <summary>
@@ -453,15 +453,15 @@ Class AU4x8713
 
             ' Vérifie si au moins un fichier était ouvert au début de la séquence
             result = My.Component.TestComplete.CommonTasks(Resources)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyYes Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' Fermeture des fichiers ouverts depuis la racine ENIWORK et ENICORRECTION et sous répertoires
-                If result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.ReadyNo Then
+                If result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim tmpResult As AssignedUnit.ReadyState
                     ' If the cleanup fails, its own state is returned in place of the
                     ' CommonTasks result.
-                    tmpResult = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.TempFolder(Me.Resources), Paths.TemplateFolder(Resources), Resources)
-                    If tmpResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyYes Then
+                    tmpResult = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Me.Resources), Paths.TemplateFolder(Resources), Resources)
+                    If tmpResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return tmpResult
                     End If
@@ -473,7 +473,7 @@ Class AU4x8713
 
             ' Vérifie si le document est en mode Edition
             result = My.Component.PreTest.IsInEditMode(Resources)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyYes Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return result
             End If
@@ -496,7 +496,7 @@ Class AU4x8713
 
             ' Ferme tous les autres fichiers
             result = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyYes Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return result
             End If
@@ -505,8 +505,8 @@ Class AU4x8713
             My.Component.TestComplete.RestoreUserParameters(userParameters)
 
             ' Fermeture des fichiers ouverts depuis la racine ENIWORK et ENICORRECTION et sous répertoires
-            result = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.TempFolder(Me.Resources), Paths.TemplateFolder(Resources), Resources)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyYes Then
+            result = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Me.Resources), Paths.TemplateFolder(Resources), Resources)
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return result
             End If

@@ -106,7 +106,7 @@ Friend Class AU4x8714
         Try
             ' If the application check fails, this method returns before SaveUserParameters,
             ' and savedUserParameters stays Nothing.
-            Dim rdyPreInit As ReadyState = V2016.Excel.My.Component.PreInit.IsValidApplication(Resources)
+            Dim rdyPreInit As ReadyState = V2016.Excel.AssignedUnits.My.Component.PreInit.IsValidApplication(Resources)
 
             If rdyPreInit.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
@@ -114,11 +114,11 @@ Friend Class AU4x8714
             End If
 
             Dim applicationProcessName As String = Resources.ApplicationProcessName
-            Dim unit101 As V2016.Excel.My.Component.PreInit.AU101 = Nothing
+            Dim unit101 As V2016.Excel.AssignedUnits.My.Component.PreInit.AU101 = Nothing
 
-            V2016.Excel.My.Component.PreInit.CommonTasks(applicationProcessName, unit101)
+            V2016.Excel.AssignedUnits.My.Component.PreInit.CommonTasks(applicationProcessName, unit101)
             ' TestComplete gives these parameters back to RestoreUserParameters.
-            Me.savedUserParameters = V2016.Excel.My.Component.PreInit.SaveUserParameters()
+            Me.savedUserParameters = V2016.Excel.AssignedUnits.My.Component.PreInit.SaveUserParameters()
 
         Catch exp As WindowsApplicationException
             Throw
@@ -154,16 +154,16 @@ Friend Class AU4x8714
             PlugInBase.Component.FileSystem.FileCopy(objSourceTarget)
 
             ' Ouvrir scenario.xls
-            Dim book As Microsoft.Office.Interop.Excel.Workbook = V2016.Excel.My.Component.ApplicationManager.Application.Workbooks.Open(Me.Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")))
+            Dim book As Microsoft.Office.Interop.Excel.Workbook = V2016.Excel.AssignedUnits.My.Component.ApplicationManager.Application.Workbooks.Open(Me.Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")))
 
             'Activer le classeur
             book.Activate()
 
             'Maximiser l'application Excel
-            If Not book Is Nothing Then V2016.Excel.My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Microsoft.Office.Interop.Excel.XlWindowState.xlMaximized
+            If Not book Is Nothing Then V2016.Excel.AssignedUnits.My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Microsoft.Office.Interop.Excel.XlWindowState.xlMaximized
 
             'Lancement des ordres finaux
-            V2016.Excel.My.Component.Init.FinalTasks(Me.Paths(Resources))
+            V2016.Excel.AssignedUnits.My.Component.Init.FinalTasks(Me.Paths(Resources))
 
         Catch exp As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
@@ -202,16 +202,16 @@ Friend Class AU4x8714
         TraceHelp.DebutTrace(Me.GetType().ToString(), "InitComplete")
         Try
             'Récupération du classeur ouvert dans le TP précédent
-            book = V2016.Excel.My.Component.ApplicationManager.Application.ActiveWorkbook
+            book = V2016.Excel.AssignedUnits.My.Component.ApplicationManager.Application.ActiveWorkbook
 
             'Insertion des commentaires dans le classeur
             bookManager.CommentCells.Add(New KeyValuePair(Of Integer, String)(1, "H12"))
             ' PreTest checks through IsCommentOK that this comment is still present.
-            V2016.Excel.My.Component.InitComplete.CreateComment(Resources, book, bookManager.CommentCells)
+            V2016.Excel.AssignedUnits.My.Component.InitComplete.CreateComment(Resources, book, bookManager.CommentCells)
 
             'Sélection des cellules actives dans le classeur
             bookManager.ActiveCells.Add(New KeyValuePair(Of Integer, String)(1, "A1"))
-            V2016.Excel.My.Component.InitComplete.ActiveCell(Resources, book, bookManager.ActiveCells)
+            V2016.Excel.AssignedUnits.My.Component.InitComplete.ActiveCell(Resources, book, bookManager.ActiveCells)
 
             'Récupération du nombre de feuilles du classeur
             bookManager.SheetsCount = book.Sheets.Count
@@ -224,10 +224,10 @@ Friend Class AU4x8714
             Next
 
             ' Si un classeur est ouvert dans Excel
-            If V2016.Excel.My.Component.ApplicationManager.Application.Workbooks.Count > 0 Then
+            If V2016.Excel.AssignedUnits.My.Component.ApplicationManager.Application.Workbooks.Count > 0 Then
 
                 'Récupération de la 1ère feuille du classeur
-                sheet = V2016.Excel.My.Component.ApplicationManager.Application.ActiveWorkbook.Worksheets(1)
+                sheet = V2016.Excel.AssignedUnits.My.Component.ApplicationManager.Application.ActiveWorkbook.Worksheets(1)
 
                 For c As Integer = 1 To CType(sheet.Scenarios, Microsoft.Office.Interop.Excel.Scenarios).Count
                     scenario = CType(sheet.Scenarios, Microsoft.Office.Interop.Excel.Scenarios).Item(c)
@@ -243,7 +243,7 @@ Friend Class AU4x8714
                     comment = scenario.Comment
 
                     'Modification de la valeur du scénario
-                    scenario.ChangeScenario(cellsRange, CObj(New String() {(scenarioValues(c - 1).ToString().Replace(".", V2016.Excel.My.Component.ApplicationManager.InitialCultureInfo.NumberFormat.NumberDecimalSeparator))}))
+                    scenario.ChangeScenario(cellsRange, CObj(New String() {(scenarioValues(c - 1).ToString().Replace(".", V2016.Excel.AssignedUnits.My.Component.ApplicationManager.InitialCultureInfo.NumberFormat.NumberDecimalSeparator))}))
 
                     'Restauration du commentaire sur le scénario
                     scenario.Comment = comment
@@ -256,13 +256,13 @@ Friend Class AU4x8714
                 ' Modification du format de valeurs de cellule portant un scénario
                 sheet.Range("D5").NumberFormat = sheet.Range("AW25").NumberFormat
                 ' Modification de la valeur de la cellule portant le scénario (sinon le format est cassé)
-                sheet.Range("D5").Value = Convert.ToDouble(sheet.Range("D5").Value, V2016.Excel.My.Component.ApplicationManager.InitialCultureInfo)
+                sheet.Range("D5").Value = Convert.ToDouble(sheet.Range("D5").Value, V2016.Excel.AssignedUnits.My.Component.ApplicationManager.InitialCultureInfo)
                 ' Modification du format de valeurs de cellule portant un scénario en pourcentage, sinon le format est cassé
                 sheet.Range("D5").NumberFormat = "0.00%"
                 ' This is written after the invariant NumberFormat so that the local pattern
                 ' uses the culture's separator. With a comma culture it becomes "0,00%", and
                 ' the 0.04 that scenario 1 leaves in D5 then shows as 4,00%.
-                sheet.Range("D5").NumberFormatLocal = "0" & V2016.Excel.My.Component.ApplicationManager.InitialCultureInfo.NumberFormat.NumberDecimalSeparator & "00%"
+                sheet.Range("D5").NumberFormatLocal = "0" & V2016.Excel.AssignedUnits.My.Component.ApplicationManager.InitialCultureInfo.NumberFormat.NumberDecimalSeparator & "00%"
 
                 ' Ajout dans la collection de valeurs de cellule de référence pour le value testing
                 bookManager.CellsReferenceFormula.Add(New KeyValuePair(Of String, String)("D8", sheet.Range("D8").Formula.ToString()))
@@ -274,7 +274,7 @@ Friend Class AU4x8714
                 bookManager.CellsReferenceValue.Add(New KeyValuePair(Of String, Double)("D6", CDbl(sheet.Range("D6").Value())))
 
                 ' Sauvegarde du classeur
-                V2016.Excel.My.Component.ApplicationManager.Application.ActiveWorkbook.Save()
+                V2016.Excel.AssignedUnits.My.Component.ApplicationManager.Application.ActiveWorkbook.Save()
             End If
         Catch exp As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
@@ -309,7 +309,7 @@ Friend Class AU4x8714
         TraceHelp.DebutTrace(Me.GetType().ToString(), "PreTest")
         Try
             'Vérification de la présence de fichiers dans le répertoire de travail
-            rReadyState = V2016.Excel.My.Component.PreTest.CommonTasks(Resources)
+            rReadyState = V2016.Excel.AssignedUnits.My.Component.PreTest.CommonTasks(Resources)
             If rReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return rReadyState
@@ -317,52 +317,52 @@ Friend Class AU4x8714
 
             ' Excel is brought forward after the working-folder check and before the edit-mode
             ' check.
-            V2016.Excel.My.Component.ApplicationManager.Activate()
+            V2016.Excel.AssignedUnits.My.Component.ApplicationManager.Activate()
 
             'Vérification que le mode d'édition est activé
-            rReadyState = V2016.Excel.My.Component.PreTest.IsInEditMode(Resources)
+            rReadyState = V2016.Excel.AssignedUnits.My.Component.PreTest.IsInEditMode(Resources)
             If rReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return rReadyState
             End If
 
             'Récupération du classeur source
-            rReadyState = V2016.Excel.My.Component.PreTest.GetWorkBook(Resources, book, Me.Paths.WorkingFile(Me.Resources, Resources.GetStringValue("File_DestinationName_1")), Me.Paths)
+            rReadyState = V2016.Excel.AssignedUnits.My.Component.PreTest.GetWorkBook(Resources, book, Me.Paths.WorkingFile(Me.Resources, Resources.GetStringValue("File_DestinationName_1")), Me.Paths)
             If rReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return rReadyState
             End If
 
             'Vérification de la visibilté masquée du classeur
-            rReadyState = V2016.Excel.My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
+            rReadyState = V2016.Excel.AssignedUnits.My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
             If rReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return rReadyState
             End If
 
             'Vérification que le classeur est actif
-            rReadyState = V2016.Excel.My.Component.PreTest.IsWorkBookActive(Resources, book)
+            rReadyState = V2016.Excel.AssignedUnits.My.Component.PreTest.IsWorkBookActive(Resources, book)
             If rReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return rReadyState
             End If
 
             'Vérification du nombre de feuilles du classeur source
-            rReadyState = V2016.Excel.My.Component.PreTest.IsSheetNumberOK(Resources, book, bookManager.SheetsCount)
+            rReadyState = V2016.Excel.AssignedUnits.My.Component.PreTest.IsSheetNumberOK(Resources, book, bookManager.SheetsCount)
             If rReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return rReadyState
             End If
 
             'Vérification des noms de feuilles du classeur source
-            rReadyState = V2016.Excel.My.Component.PreTest.IsSheetsNameOK(Resources, book, bookManager.SheetsNames)
+            rReadyState = V2016.Excel.AssignedUnits.My.Component.PreTest.IsSheetsNameOK(Resources, book, bookManager.SheetsNames)
             If rReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return rReadyState
             End If
 
             'Vérification de la présence des commentaires insérés
-            rReadyState = V2016.Excel.My.Component.PreTest.IsCommentOK(Resources, book, bookManager.CommentCells)
+            rReadyState = V2016.Excel.AssignedUnits.My.Component.PreTest.IsCommentOK(Resources, book, bookManager.CommentCells)
             If rReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return rReadyState
@@ -376,21 +376,21 @@ Friend Class AU4x8714
             End If
 
             'Vérification des valeurs de cellules portant des scénarios 
-            rReadyState = V2016.Excel.My.Component.PreTest.IsValidCell(Resources, book.Sheets(1), New String() {"D4", "D6", "D8"})
+            rReadyState = V2016.Excel.AssignedUnits.My.Component.PreTest.IsValidCell(Resources, book.Sheets(1), New String() {"D4", "D6", "D8"})
             If rReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return rReadyState
             End If
 
             'Vérification si les cellules ont subi des modifications
-            rReadyState = V2016.Excel.My.Component.PreTest.HasModifiedCells(Of String, String)(Resources, book.Sheets(1), bookManager.CellsReferenceFormula, V2016.Excel.My.Component.PreTest.ValueType.FORMULA)
+            rReadyState = V2016.Excel.AssignedUnits.My.Component.PreTest.HasModifiedCells(Of String, String)(Resources, book.Sheets(1), bookManager.CellsReferenceFormula, V2016.Excel.AssignedUnits.My.Component.PreTest.ValueType.FORMULA)
             If rReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return rReadyState
             End If
 
             'Vérification si les cellules ont subi des modifications
-            rReadyState = V2016.Excel.My.Component.PreTest.HasModifiedCells(Of String, Double)(Resources, book.Sheets(1), bookManager.CellsReferenceValue, V2016.Excel.My.Component.PreTest.ValueType.NUMERIC)
+            rReadyState = V2016.Excel.AssignedUnits.My.Component.PreTest.HasModifiedCells(Of String, Double)(Resources, book.Sheets(1), bookManager.CellsReferenceValue, V2016.Excel.AssignedUnits.My.Component.PreTest.ValueType.NUMERIC)
             If rReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return rReadyState
@@ -430,7 +430,7 @@ Friend Class AU4x8714
         Try
 
             'Récupération de la première feuille
-            sheet = CType(V2016.Excel.My.Component.ApplicationManager.Application.ActiveWorkbook.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet)
+            sheet = CType(V2016.Excel.AssignedUnits.My.Component.ApplicationManager.Application.ActiveWorkbook.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet)
 
             'Récupération du scénario
             For i As Integer = 1 To CType(sheet.Scenarios, Microsoft.Office.Interop.Excel.Scenarios).Count
@@ -467,7 +467,7 @@ Friend Class AU4x8714
             End If
 
             'Vérification que la valeur du scénario n'a pas été modifiée
-            If scenario.Values(1).ToString <> "0.035".Replace(".", V2016.Excel.My.Component.ApplicationManager.InitialCultureInfo.NumberFormat.NumberDecimalSeparator) Then
+            If scenario.Values(1).ToString <> "0.035".Replace(".", V2016.Excel.AssignedUnits.My.Component.ApplicationManager.InitialCultureInfo.NumberFormat.NumberDecimalSeparator) Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
@@ -527,16 +527,16 @@ Friend Class AU4x8714
         TraceHelp.DebutTrace(Me.GetType().ToString(), "TestComplete")
         Try
             'Vérification de la présence de fichiers dans le répertoire de travail / retrouné dans le répertoire Template
-            Dim rReadyState As PlugInBase.AssignedUnit.ReadyState = V2016.Excel.My.Component.TestComplete.CommonTasks(Resources)
+            Dim rReadyState As PlugInBase.AssignedUnit.ReadyState = V2016.Excel.AssignedUnits.My.Component.TestComplete.CommonTasks(Resources)
 
             ' When CommonTasks returns a Warning, all files in the working and template
             ' folders are closed before that warning is returned. If the closing fails, its
             ' own state is returned instead. Any other non-Ok state is returned without
             ' closing anything.
             If rReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
-                If rReadyState.ReadyState = ReadyState.EnuReadyState.Warning Then
+                If rReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
                     'Dans le cas d'alerte : fermeture de tous les fichiers dans le répertoire de travail et dans le répertoire Usr
-                    Dim rState As PlugInBase.AssignedUnit.ReadyState = V2016.Excel.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
+                    Dim rState As PlugInBase.AssignedUnit.ReadyState = V2016.Excel.AssignedUnits.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If rState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return rState
@@ -547,27 +547,27 @@ Friend Class AU4x8714
             End If
 
             'Vérification que le mode d'édition est activé
-            rReadyState = V2016.Excel.My.Component.PreTest.IsInEditMode(Resources)
+            rReadyState = V2016.Excel.AssignedUnits.My.Component.PreTest.IsInEditMode(Resources)
             If rReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return rReadyState
             End If
 
             'Fermeture du classeur de travail sans sauvegarder
-            V2016.Excel.My.Component.TestComplete.CloseWorkingFile(Resources, 1, True)
+            V2016.Excel.AssignedUnits.My.Component.TestComplete.CloseWorkingFile(Resources, 1, True)
 
             ' Fermeture de tous les autres fichiers ouverts
-            rReadyState = V2016.Excel.My.Component.TestComplete.CloseOtherFiles(Resources)
+            rReadyState = V2016.Excel.AssignedUnits.My.Component.TestComplete.CloseOtherFiles(Resources)
             If rReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return rReadyState
             End If
 
             'Restauration des paramétres utilisateur
-            V2016.Excel.My.Component.TestComplete.RestoreUserParameters(Me.savedUserParameters)
+            V2016.Excel.AssignedUnits.My.Component.TestComplete.RestoreUserParameters(Me.savedUserParameters)
 
             'Fermeture de tous les fichiers ouverts
-            rReadyState = V2016.Excel.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
+            rReadyState = V2016.Excel.AssignedUnits.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
             ' By this point the parameters saved in PreInit have been restored. The final
             ' close covers both the working folder and the template folder.
             If rReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
@@ -650,7 +650,7 @@ Friend Class AU4x8714
             End If
 
             ' Récupération du format des nombres décimaux 
-            Dim decimalSeparator As String = V2016.Excel.My.Component.ApplicationManager.InitialCultureInfo.NumberFormat.NumberDecimalSeparator
+            Dim decimalSeparator As String = V2016.Excel.AssignedUnits.My.Component.ApplicationManager.InitialCultureInfo.NumberFormat.NumberDecimalSeparator
 
             'Vérification de la valeur du scénario
             If scenario1.Values(1).ToString <> "0.04".Replace(".", decimalSeparator) Or scenario2.Values(1).ToString <> "0.03".Replace(".", decimalSeparator) Or scenario3.Values(1).ToString <> "0.045".Replace(".", decimalSeparator) Then

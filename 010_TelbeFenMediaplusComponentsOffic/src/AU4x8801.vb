@@ -81,6 +81,22 @@ Partial Friend Class AU4x8801
 
 #End Region
 
+    ''' <summary>
+    ''' Ferme Word et ses documents quand l'exercice l'a ouvert, sans les enregistrer.
+    ''' </summary>
+    Private Sub CloseWordFile()
+        Try
+            If appliWord IsNot Nothing Then
+                appliWord.Quit(False)
+                appliWord = Nothing
+            End If
+        Catch ex As Exception
+            Dim wex As New WindowsApplicationException("Une erreur est survenue durant la fermeture de Word", ex)
+            wex.ErrorNumber = enuExceptionNumber.AU4x8801_CloseWordFile_Error
+            Throw wex
+        End Try
+    End Sub
+
 #Region " Enums "
 
     ''' -----------------------------------------------------------------------------
@@ -129,7 +145,7 @@ Partial Friend Class AU4x8801
 
             ' Returning here skips SaveUserParameters, which leaves userParameters as Nothing
             ' for TestComplete.
-            If returnValue.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If returnValue.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return returnValue
             End If
@@ -340,7 +356,7 @@ Partial Friend Class AU4x8801
 
             ' Each check returns on its first non-ready state. The learner is therefore given
             ' one reason at a time, in this order.
-            If returnValue.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If returnValue.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return returnValue
             End If
@@ -350,49 +366,49 @@ Partial Friend Class AU4x8801
 
             ' Is Excel in edit mode ?
             returnValue = My.Component.PreTest.IsInEditMode(Resources)
-            If returnValue.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If returnValue.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return returnValue
             End If
 
             ' Does the workbook exist ?
             returnValue = My.Component.PreTest.GetWorkBook(Resources, userWorkbook, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If returnValue.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If returnValue.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return returnValue
             End If
 
             ' Is the workbook hidden ?
             returnValue = My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
-            If returnValue.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If returnValue.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return returnValue
             End If
 
             ' Is the workbook active ?
             returnValue = My.Component.PreTest.IsWorkBookActive(Resources, userWorkbook)
-            If returnValue.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If returnValue.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return returnValue
             End If
 
             ' Is the number of sheets OK ?
             returnValue = My.Component.PreTest.IsSheetNumberOK(Resources, userWorkbook, workbookManager.SheetsCount)
-            If returnValue.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If returnValue.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return returnValue
             End If
 
             ' Is the sheet names OK ?
             returnValue = My.Component.PreTest.IsSheetsNameOK(Resources, userWorkbook, workbookManager.SheetsNames)
-            If returnValue.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If returnValue.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return returnValue
             End If
 
             ' Do all the cells have comment ?
             returnValue = My.Component.PreTest.IsCommentOK(Resources, userWorkbook, workbookManager.CommentCells)
-            If returnValue.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If returnValue.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return returnValue
             End If
@@ -450,7 +466,7 @@ Partial Friend Class AU4x8801
                 result.Message = Me.Resources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_SRF")
 
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
             End If
 
@@ -463,7 +479,7 @@ Partial Friend Class AU4x8801
                 result.Message = Me.Resources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
 
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
             End If
 
@@ -473,7 +489,7 @@ Partial Friend Class AU4x8801
                 result.Message = Me.Resources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_C")
 
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
             End If
 
@@ -492,7 +508,7 @@ Partial Friend Class AU4x8801
                         result.Message = Me.Resources.GetStringValue("Html_Response_D")
                         TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_D")
 
-                        Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                        Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
                     End If
                 End If
@@ -520,7 +536,7 @@ Partial Friend Class AU4x8801
         TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
 
         ' Unlike the other phases, the base Test is not called; Ready is returned directly.
-        Return New ReadyState(ReadyState.EnuReadyState.Ready)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -549,15 +565,15 @@ Partial Friend Class AU4x8801
             Dim returnValue As ReadyState = My.Component.TestComplete.CommonTasks(Resources)
 
             ' if the state is not ready then supplementary tasks depending of the control should be done before exiting
-            If returnValue.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If returnValue.ReadyState <> ReadyState.EnuReadyState.Ok Then
 
                 ' Verify if a running data exists
-                If returnValue.ReadyState = ReadyState.EnuReadyState.ASTRVMAAlreadyExist Then
+                If returnValue.ReadyState = ReadyState.EnuReadyState.Ko Then
 
                     ' Close all files in the working and template folders
                     Dim tempReturn As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
 
-                    If tempReturn.ReadyState <> ReadyState.EnuReadyState.Ready Then
+                    If tempReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return tempReturn
                     End If
@@ -572,7 +588,7 @@ Partial Friend Class AU4x8801
 
             ' Is Excel in edit mode ?
             returnValue = My.Component.PreTest.IsInEditMode(Resources)
-            If returnValue.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If returnValue.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return returnValue
             End If
@@ -582,7 +598,7 @@ Partial Friend Class AU4x8801
 
             ' Close other files opened by the AU or other processes
             returnValue = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If returnValue.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If returnValue.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return returnValue
             End If
@@ -597,7 +613,7 @@ Partial Friend Class AU4x8801
             ' Close all files in the working and template folders
             returnValue = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
 
-            If returnValue.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If returnValue.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return returnValue
             End If

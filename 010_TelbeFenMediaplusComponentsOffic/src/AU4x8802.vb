@@ -79,7 +79,7 @@ Friend Class AU4x8802
             ' MyBase.PreInit and without saving the user's settings.
             Dim objAppState As AssignedUnit.ReadyState = My.Component.PreInit.IsValidApplication(Me.Resources)
 
-            If objAppState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If objAppState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return objAppState
             End If
@@ -123,28 +123,28 @@ Friend Class AU4x8802
 
         TraceHelp.DebutTrace(Me.GetType.ToString, "Init")
 
-        Dim objFileInfos As Component.FileInfos
+        Dim objFileInfos As Client.Plugin.Base.Component.FileInfos
 
         Try
             ' Initialisation du tableau des fichiers à utiliser
-            Dim objFolderInfos As New Component.FolderInfos With {.SourceFolder = Me.Paths.SourceFilePath, _
+            Dim objFolderInfos As New Client.Plugin.Base.Component.FolderInfos With {.SourceFolder = Me.Paths.SourceFilePath, _
                                                 .DestinationFolder = Me.Paths(Me.Resources)}
 
             ' Initialisation du fichier à utiliser
-            objFileInfos = New Component.FileInfos(Me.Resources.GetStringValue("File_SourceName_1"), Me.Resources.GetStringValue("File_DestinationName_1"))
+            objFileInfos = New Client.Plugin.Base.Component.FileInfos(Me.Resources.GetStringValue("File_SourceName_1"), Me.Resources.GetStringValue("File_DestinationName_1"))
 
             ' Ajoute de et fichier dans le tableau des fichier à utiliser
             objFolderInfos.FileInfosList.Add(objFileInfos)
 
             ' Appel la méthode FileCopy du composant
-            Component.FileSystem.FileCopy(objFolderInfos)
+            Client.Plugin.Base.Component.FileSystem.FileCopy(objFolderInfos)
 
             ' The file copied just above is the one opened. The copy must finish first or Open
             ' cannot find the working file.
-            Dim activeWorkbook As Excel.Workbook = My.Component.ApplicationManager.Application.Workbooks.Open(Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")))
+            Dim activeWorkbook As Microsoft.Office.Interop.Excel.Workbook = My.Component.ApplicationManager.Application.Workbooks.Open(Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")))
             activeWorkbook.Activate()
             If Not activeWorkbook Is Nothing Then
-                My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Excel.XlWindowState.xlMaximized
+                My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Microsoft.Office.Interop.Excel.XlWindowState.xlMaximized
             End If
 
             'Init
@@ -175,7 +175,7 @@ Friend Class AU4x8802
     ''' <returns>AssignedUnit.ReadyState</returns>
     Public Overrides Function InitComplete() As AssignedUnit.ReadyState
 
-        Dim activeWorkbook As Excel.Workbook = Nothing
+        Dim activeWorkbook As Microsoft.Office.Interop.Excel.Workbook = Nothing
         Dim themeFileName As String = String.Empty
 
         'Ajout trace de début de la fonction 
@@ -197,7 +197,7 @@ Friend Class AU4x8802
             ' sheets.
             workbookManager.SheetsCount = activeWorkbook.Sheets.Count
             For index As Integer = 1 To activeWorkbook.Sheets.Count
-                workbookManager.SheetsNames.Add(CType(activeWorkbook.Sheets(index), Excel.Worksheet).Name)
+                workbookManager.SheetsNames.Add(CType(activeWorkbook.Sheets(index), Microsoft.Office.Interop.Excel.Worksheet).Name)
             Next
             ' The workbook is saved so the prepared state is what gets reopened and checked
             ' later.
@@ -240,7 +240,7 @@ Friend Class AU4x8802
         'Appel la méthode PreTest du composant
 
         Dim objAppState As AssignedUnit.ReadyState
-        Dim activeWorkbook As Excel.Workbook = Nothing
+        Dim activeWorkbook As Microsoft.Office.Interop.Excel.Workbook = Nothing
 
 
         TraceHelp.DebutTrace(Me.GetType.ToString, "PreTest")
@@ -250,7 +250,7 @@ Friend Class AU4x8802
             'On vérifie des conditions communes à toutes les mb 
             objAppState = My.Component.PreTest.CommonTasks(Me.Resources)
 
-            If objAppState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If objAppState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return objAppState
             End If
@@ -261,7 +261,7 @@ Friend Class AU4x8802
             'On vérifie qu'aucun fichier traité ne soit en cours d'édition  
             objAppState = My.Component.PreTest.IsInEditMode(Me.Resources)
 
-            If objAppState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If objAppState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return objAppState
             End If
@@ -269,7 +269,7 @@ Friend Class AU4x8802
             'On retourne le classeur à traiter  
             objAppState = My.Component.PreTest.GetWorkBook(Me.Resources, activeWorkbook, Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Me.Paths)
 
-            If objAppState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If objAppState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return objAppState
             End If
@@ -277,7 +277,7 @@ Friend Class AU4x8802
             'On vérifie que le classeur à traiter n'est pas caché  
             objAppState = My.Component.PreTest.IsWorkBookHide(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1"))
 
-            If objAppState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If objAppState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return objAppState
             End If
@@ -285,7 +285,7 @@ Friend Class AU4x8802
             'On vérifie que le classeur à traiter est bien active 
             objAppState = My.Component.PreTest.IsWorkBookActive(Me.Resources, activeWorkbook)
 
-            If objAppState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If objAppState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return objAppState
             End If
@@ -293,13 +293,13 @@ Friend Class AU4x8802
             ' This compares against the count recorded in InitComplete. It depends on
             ' InitComplete having run in this instance.
             objAppState = My.Component.PreTest.IsSheetNumberOK(Me.Resources, activeWorkbook, workbookManager.SheetsCount)
-            If objAppState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If objAppState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return objAppState
             End If
 
             objAppState = My.Component.PreTest.IsSheetsNameOK(Me.Resources, activeWorkbook, workbookManager.SheetsNames)
-            If objAppState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If objAppState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return objAppState
             End If
@@ -307,7 +307,7 @@ Friend Class AU4x8802
 
             ' Uses the comment cells recorded in InitComplete, with K50 under key 1.
             objAppState = My.Component.PreTest.IsCommentOK(Me.Resources, activeWorkbook, workbookManager.CommentCells)
-            If objAppState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If objAppState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return objAppState
             End If
@@ -335,8 +335,8 @@ Friend Class AU4x8802
     ''' </summary>        
     ''' <returns>AssignedUnit.ReadyState</returns>
     Public Overrides Function Test(ByRef result As AssignedUnit.Result) As AssignedUnit.ReadyState
-        Dim workingWorkbook As Excel.Workbook = Nothing
-        Dim workingTheme As OfficeTheme = Nothing
+        Dim workingWorkbook As Microsoft.Office.Interop.Excel.Workbook = Nothing
+        Dim workingTheme As Microsoft.Office.Core.OfficeTheme = Nothing
         Dim ThemeFileName As String = String.Empty
         Dim OfficeThemePath As String = String.Empty
 
@@ -363,7 +363,7 @@ Friend Class AU4x8802
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Ajoute un classeur
@@ -384,7 +384,7 @@ Friend Class AU4x8802
                 Trace.TraceError("Error : " & ex.ToString)
                 result.Message = Me.Resources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End Try
 
             'Récupère le thème utilisé par le document
@@ -399,7 +399,7 @@ Friend Class AU4x8802
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'Fermeture du document
@@ -430,7 +430,7 @@ Friend Class AU4x8802
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
 
 
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     ''' <summary>
@@ -448,13 +448,13 @@ Friend Class AU4x8802
             'On vérifie des conditions communes à toutes les mb 
             objAppState = My.Component.TestComplete.CommonTasks(Me.Resources)
 
-            If objAppState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If objAppState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' A Ko state still closes the files in the Jalralor folders before returning.
                 ' A failure while closing takes priority over the original state.
                 If objAppState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
 
                     Dim closeState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-                    If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+                    If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return closeState
                     End If
@@ -467,7 +467,7 @@ Friend Class AU4x8802
             'On vérifie qu'aucun fichier traité ne soit en cours d'édition 
             objAppState = My.Component.PreTest.IsInEditMode(Me.Resources)
 
-            If objAppState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If objAppState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return objAppState
             End If
@@ -480,7 +480,7 @@ Friend Class AU4x8802
             'Fermeture de tout document ouvert excepté les documents JALRALOR
             objAppState = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
 
-            If objAppState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If objAppState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return objAppState
             End If
@@ -490,7 +490,7 @@ Friend Class AU4x8802
 
             'Fermeture des fichiers ouverts dans les dossiers JALRALOR
             objAppState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-            If objAppState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If objAppState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return objAppState
             End If
@@ -520,7 +520,7 @@ Friend Class AU4x8802
     ''' differs from the expected tables. Any unexpected failure is wrapped with the
     ''' IsCorrectTheme error number.
     ''' </summary>
-    Private Function IsCorrectTheme(ByVal theme As OfficeTheme) As Boolean
+    Private Function IsCorrectTheme(ByVal theme As Microsoft.Office.Core.OfficeTheme) As Boolean
         ' Twelve expected values in the order of MsoThemeColorSchemeIndex, so entry 0 matches
         ' scheme index 1 and entry 11 matches index 12. They are compared as whole integers
         ' against the RGB property, so swapping two entries changes the result.

@@ -75,7 +75,7 @@ Friend Class AU4x8804
             ' Any state other than Success is returned at once, and the common tasks and
             ' settings capture are skipped.
             Dim readyToPreInit As AssignedUnit.ReadyState = My.Component.PreInit.IsValidApplication(Me.Resources)
-            If readyToPreInit.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If readyToPreInit.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return readyToPreInit
             End If
@@ -140,7 +140,7 @@ Friend Class AU4x8804
                 My.Component.ApplicationManager.Application.ActiveWindow.WindowState = XlWindowState.xlMaximized
             End If
 
-            My.Component.Init.FinalTasks(Me.Paths.Item(Me.Resources))
+            My.Component.Init.FinalTasks(Me.Paths.WorkingFolder(Me.Resources))
 
         Catch ex As WindowsApplicationException
 
@@ -200,7 +200,7 @@ Friend Class AU4x8804
             ' Each readiness check returns the first state that is not Success, and later
             ' checks are skipped.
             Dim readyState As AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks(Me.Resources)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
@@ -209,14 +209,14 @@ Friend Class AU4x8804
             ' Excel is brought to the front before its edit mode and hidden workbooks are
             ' checked.
             readyState = My.Component.PreTest.IsInEditMode(Me.Resources)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
 
             readyState = My.Component.PreTest.IsWorkBookHide(Me.Resources)
 
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
@@ -278,7 +278,7 @@ Friend Class AU4x8804
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_SRF")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Success)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             End If
 
@@ -289,7 +289,7 @@ Friend Class AU4x8804
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_C")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Success)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' K50 is read on the active sheet. The check above has already made sure there is
@@ -299,12 +299,12 @@ Friend Class AU4x8804
                 result.Message = Me.Resources.GetStringValue("Html_Response_C")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
 
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Success)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             If Not IsCorrectModif(result, workBook.Sheets(1), response) Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "IsCorrectModif")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Success)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             result.Score = 100
@@ -328,7 +328,7 @@ Friend Class AU4x8804
 
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
 
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Success)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -338,12 +338,12 @@ Friend Class AU4x8804
         Try
 
             Dim readyState As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Me.Resources)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On Retry, files in the working folders are closed first. The Retry state is
                 ' still returned unless that closing step itself fails.
-                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Retry Then
-                    Dim readyState1 As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.Item(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-                    If readyState1.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                    Dim readyState1 As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+                    If readyState1.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return readyState1
                     End If
@@ -354,7 +354,7 @@ Friend Class AU4x8804
 
             readyState = My.Component.PreTest.IsInEditMode(Me.Resources)
 
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return readyState
             End If
@@ -365,7 +365,7 @@ Friend Class AU4x8804
             My.Component.TestComplete.CloseNewFiles()
 
             readyState = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return readyState
             End If
@@ -374,8 +374,8 @@ Friend Class AU4x8804
             ' returned early or threw before saving them.
             My.Component.TestComplete.RestoreUserParameters(Me.userParameters)
 
-            readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.Item(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return readyState
             End If

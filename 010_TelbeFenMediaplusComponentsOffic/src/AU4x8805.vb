@@ -57,7 +57,7 @@ Friend Class AU4x8805
             Dim objReadyState As AssignedUnit.ReadyState = My.Component.PreInit.IsValidApplication(Me.Resources)
             ' Any state other than OK is passed back unchanged, and the shared pre-init tasks
             ' below do not run.
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return objReadyState
             End If
@@ -190,7 +190,7 @@ Friend Class AU4x8805
         TraceHelp.DebutTrace(Me.GetType.ToString, "PreTest")
         Try
             Dim objReadyState As AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks(Me.Resources)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return objReadyState
             End If
@@ -198,7 +198,7 @@ Friend Class AU4x8805
             My.Component.ApplicationManager.Activate()
             ' The edit-mode check runs after Excel is activated and before the file check.
             objReadyState = My.Component.PreTest.IsInEditMode(Me.Resources)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return objReadyState
             End If
@@ -206,7 +206,7 @@ Friend Class AU4x8805
             ' IsPresentFile only reports both exports existing. Neither existing is handled in
             ' Test.
             objReadyState = IsPresentFile(Me.Resources)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return objReadyState
             End If
@@ -241,7 +241,7 @@ Friend Class AU4x8805
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             If True Then
@@ -279,13 +279,13 @@ Friend Class AU4x8805
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             ElseIf workBook.Sheets.Count <> 1 Then
                 If Not DirectCast(workBook.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet).Name.ToLower() = Me.workbookManager.SheetsNames(0).ToLower() Then
                     result.Score = 0
                     result.Message = Me.Resources.GetStringValue("Html_Response_D")
                     TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
-                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
             End If
 
@@ -299,7 +299,7 @@ Friend Class AU4x8805
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_D")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             If Not Me.IsCorrectResultExport(workBook) Then
@@ -310,7 +310,7 @@ Friend Class AU4x8805
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             If isOpen = True Then
@@ -333,19 +333,19 @@ Friend Class AU4x8805
             workBook = Nothing
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As AssignedUnit.ReadyState
         TraceHelp.DebutTrace(Me.GetType.ToString, "TestComplete")
         Try
             Dim objReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Me.Resources)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On NOK, the files in the working folders are closed before returning. If that
                 ' close fails, its state is returned instead of the common-task state.
-                If objReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.NOK Then
+                If objReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim AU109 As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-                    If AU109.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+                    If AU109.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return AU109
                     End If
@@ -355,7 +355,7 @@ Friend Class AU4x8805
             End If
 
             objReadyState = My.Component.PreTest.IsInEditMode(Me.Resources)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return objReadyState
             End If
@@ -363,7 +363,7 @@ Friend Class AU4x8805
             My.Component.TestComplete.CloseWorkingFile(Me.Resources, 3, True)
 
             objReadyState = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return objReadyState
             End If
@@ -373,7 +373,7 @@ Friend Class AU4x8805
             My.Component.TestComplete.RestoreUserParameters(userParameters)
 
             objReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return objReadyState
             End If
@@ -516,7 +516,7 @@ Friend Class AU4x8805
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString, "IsPresentFile", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 

@@ -57,7 +57,7 @@ Friend Class AU4x8806
             state = My.Component.PreInit.IsValidApplication(Me.Resources)
             ' A not-ready state is returned before the common tasks run, and the base PreInit is
             ' skipped.
-            If (state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return state
             End If
@@ -206,7 +206,7 @@ Friend Class AU4x8806
 
             state = My.Component.PreTest.CommonTasks(Me.Resources)
             ' Any not-ready state stops the pre-test, and the base PreTest is not called.
-            If (state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return state
             End If
@@ -214,7 +214,7 @@ Friend Class AU4x8806
             My.Component.ApplicationManager.Activate()
 
             state = My.Component.PreTest.IsInEditMode(Me.Resources)
-            If (state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return state
             End If
@@ -254,7 +254,7 @@ Friend Class AU4x8806
                 result.Score = 0S
                 result.Message = Resources.GetStringValue("Html_Response_SRF")
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_SRF")
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'Contrôle si le fichier est ouvert
@@ -282,14 +282,14 @@ Friend Class AU4x8806
                 result.Score = 0S
                 result.Message = Resources.GetStringValue("Html_Response_SRF")
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_SRF")
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             'Contrôle que le fichier a été sauvegardé depuis son ouverture
             If StockDateCreation1 <= Me.fileProgramSaveDate Then
                 result.Score = 0S
                 result.Message = Resources.GetStringValue("Html_Response_SRF")
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_SRF")
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             ' xlExcel8 is the Excel 97-2003 workbook format. Any other format fails, even when the
             ' sheets and comments are right.
@@ -297,7 +297,7 @@ Friend Class AU4x8806
                 result.Score = 0S
                 result.Message = Resources.GetStringValue("Html_Response_SRF")
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_SRF")
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' 100 is reached only when the file exists, has two sheets with both comments, was
@@ -327,7 +327,7 @@ Friend Class AU4x8806
         End Try
 
         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
-        Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As Base.AssignedUnit.ReadyState
@@ -337,12 +337,12 @@ Friend Class AU4x8806
             Dim state As Base.AssignedUnit.ReadyState
 
             state = My.Component.TestComplete.CommonTasks(Me.Resources)
-            If (state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
-                If (state.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Failed) Then
+            If (state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
+                If (state.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko) Then
                     ' When the common tasks fail, the unit's folders are still closed. If that
                     ' closing fails too, its state is returned instead of the original one.
                     Dim tmpState As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-                    If (tmpState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+                    If (tmpState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                         tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return tmpState
                     End If
@@ -352,7 +352,7 @@ Friend Class AU4x8806
             End If
 
             state = My.Component.PreTest.IsInEditMode(Me.Resources)
-            If (state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return state
             End If
@@ -364,7 +364,7 @@ Friend Class AU4x8806
 
             'all workingfiles closed, close other files
             state = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If (state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return state
             End If
@@ -374,7 +374,7 @@ Friend Class AU4x8806
 
             'check is Eleves, Template or Solutions folder opened, close and delete them/it
             state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-            If (state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return state
             End If

@@ -73,7 +73,7 @@ Friend Class AU4x8807
             objReadyState = My.Component.PreInit.IsValidApplication(MyBase.Resources())
             ' Any state other than OK is handed back at once, and the remaining preparation is
             ' skipped.
-            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return objReadyState
             End If
@@ -225,7 +225,7 @@ Friend Class AU4x8807
             objReadyState = My.Component.PreTest.CommonTasks(Me.Resources())
             ' Any state other than OK is handed back at once. Each later check relies on the
             ' earlier ones having passed.
-            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return objReadyState
             End If
@@ -236,7 +236,7 @@ Friend Class AU4x8807
             'verif que "not in the edit mode" cf. résumé liste bloquée
             objReadyState = My.Component.PreTest.IsInEditMode(Me.Resources())
 
-            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return objReadyState
             End If
@@ -244,48 +244,48 @@ Friend Class AU4x8807
             'activation Workbook
             objReadyState = My.Component.PreTest.GetWorkBook(Me.Resources(), oWorkBook, Me.Paths.WorkingFile(Me.Resources(), Me.Resources.GetStringValue("File_DestinationName_1")), Me.Paths)
 
-            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return objReadyState
             End If
 
             objReadyState = My.Component.PreTest.IsWorkBookHide(Me.Resources(), Me.Resources.GetStringValue("File_DestinationName_1"))
-            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return objReadyState
             End If
 
             'verif que le classeur est bien actif
             objReadyState = My.Component.PreTest.IsWorkBookActive(Me.Resources(), oWorkBook)
-            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return objReadyState
             End If
 
             'Vérifier le nb de feuilles du classeur inchangé
             objReadyState = My.Component.PreTest.IsSheetNumberOK(Me.Resources(), oWorkBook, Me.workbookManager.SheetsCount)
-            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return objReadyState
             End If
 
             'Vérifier le nom de feuilles du classeur inchangé
             objReadyState = My.Component.PreTest.IsSheetsNameOK(Me.Resources(), oWorkBook, Me.workbookManager.SheetsNames)
-            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return objReadyState
             End If
 
             'Verif que la feuille active est celle du début : à savoir la feuille 2
             objReadyState = My.Component.PreTest.IsSheetActive(Me.Resources(), CType(oWorkBook.Sheets(2), Microsoft.Office.Interop.Excel.Worksheet))
-            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return objReadyState
             End If
 
             'Verifie que des commentaires ont été ajoutés en début de test
             objReadyState = My.Component.PreTest.IsCommentOK(Me.Resources, oWorkBook, Me.workbookManager.CommentCells)
-            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return objReadyState
             End If
@@ -335,7 +335,7 @@ Friend Class AU4x8807
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", ("Html_Response_SRF"))
                 ' A wrong answer is recorded as a score of 0 with a message, not as a failed
                 ' step. Every early exit in Test therefore still returns OK.
-                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'On vérifie que la 1ère requête a bien été importée par rapport au fichier .html à importer. 
@@ -343,7 +343,7 @@ Friend Class AU4x8807
                 result.Score = 0
                 result.Message = strResponse
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", strResponse)
-                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             '1ere requête : on a une réponse si on a une seule et unique requête avec la bonne connexion.
@@ -354,13 +354,13 @@ Friend Class AU4x8807
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_D")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", ("Html_Response_D"))
-                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             If iCountQueryResult > 1 Then
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", ("Html_Response_B"))
-                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
 
@@ -377,7 +377,7 @@ Friend Class AU4x8807
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", ("Html_Response_C"))
-                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             'On vérifie si la plage nommée redimensionnée de manière étendue est correcte à savoir : a3:g14
             For j = 1 To objWorkBook.Names.Count
@@ -395,7 +395,7 @@ Friend Class AU4x8807
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_E")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", ("Html_Response_E"))
-                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             result.Score = 100
@@ -423,7 +423,7 @@ Friend Class AU4x8807
 
         'Poursuivre le test ?
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", ("Ok"))
-        Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK)
+        Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -439,17 +439,17 @@ Friend Class AU4x8807
 
             Select Case objReadyState.ReadyState
                 ' OK falls through to the edit-mode check and the closing steps below.
-                Case Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK
+                Case Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok
                     'PreTest OK on poursuit
 
-                Case Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Cancel
+                Case Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko
                     'Le Pretest a été annulé par l'utilisateur : 
                     'Fermetures des fichiers du dossier JalralorEdiWorking. 
                     Dim closeReadyState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
 
                     ' Cancellation closes the files of the working and template folders and
                     ' returns Cancel, skipping the remaining steps.
-                    If closeReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+                    If closeReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return closeReadyState
                     End If
@@ -467,7 +467,7 @@ Friend Class AU4x8807
 
             'Vérifie en même temps que le mode Modification est actif
             objReadyState = My.Component.PreTest.IsInEditMode(Me.Resources())
-            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return objReadyState
             End If
@@ -477,7 +477,7 @@ Friend Class AU4x8807
 
             'Fermer les autres fichiers
             objReadyState = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return objReadyState
 
@@ -488,7 +488,7 @@ Friend Class AU4x8807
 
             objReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
 
-            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return objReadyState
             End If

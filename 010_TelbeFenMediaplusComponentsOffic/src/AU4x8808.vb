@@ -74,20 +74,20 @@ Friend Class AU4x8808 : Inherits AssignedUnitModel
         Tools.TraceHelp.DebutTrace(Me.GetType.ToString, "PreInit")
         Dim unReadyState As AssignedUnit.ReadyState
         Try
-            unReadyState = Component.PreInit.IsValidApplication(Me.Resources)
-            If unReadyState.ReadyState <> (AssignedUnit.ReadyState.EnuReadyState.ecReady) Then
+            unReadyState = My.Component.PreInit.IsValidApplication(Me.Resources)
+            If unReadyState.ReadyState <> (AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return unReadyState
             End If
             Dim nameConfiguration As String = Me.Resources.ApplicationProcessName
-            Dim au101 As Component.PreInit.AU101 = Nothing
+            Dim au101 As My.Component.PreInit.AU101 = Nothing
 
 
-            Component.PreInit.CommonTasks(nameConfiguration, au101)
+            My.Component.PreInit.CommonTasks(nameConfiguration, au101)
 
             ' Saved user settings are only reached when the application is valid. TestComplete
             ' restores them.
-            Me.userParameters = Component.PreInit.SaveUserParameters()
+            Me.userParameters = My.Component.PreInit.SaveUserParameters()
 
         Catch oExpWin As WindowsApplicationException
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
@@ -131,14 +131,14 @@ Friend Class AU4x8808 : Inherits AssignedUnitModel
             TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileSystem.FileCopy(oFolderInfos)
 
 
-            oWorkbook = Component.ApplicationManager.Application.Workbooks.Open(Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")))
+            oWorkbook = My.Component.ApplicationManager.Application.Workbooks.Open(Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")))
             oWorkbook.Activate()
 
             If oWorkbook IsNot Nothing Then
-                Component.ApplicationManager.Application.ActiveWindow.WindowState = XlWindowState.xlMaximized
+                My.Component.ApplicationManager.Application.ActiveWindow.WindowState = XlWindowState.xlMaximized
             End If
 
-            Component.Init.FinalTasks(Me.Paths(Me.Resources))
+            My.Component.Init.FinalTasks(Me.Paths(Me.Resources))
 
         Catch oExpWin As WindowsApplicationException
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Init")
@@ -178,7 +178,7 @@ Friend Class AU4x8808 : Inherits AssignedUnitModel
         Try
             ' This relies on Init having opened and activated the working file, so
             ' ActiveWorkbook is that file.
-            oWorkbook = Component.ApplicationManager.Application.ActiveWorkbook
+            oWorkbook = My.Component.ApplicationManager.Application.ActiveWorkbook
 
             ' These lists live in workbookManager and are read again by PreTest. The comments
             ' and sheet data recorded here become the reference the learner's workbook is
@@ -186,13 +186,13 @@ Friend Class AU4x8808 : Inherits AssignedUnitModel
             Dim aoCommentCell As List(Of KeyValuePair(Of Integer, String)) = Me.workbookManager.CommentCells
             aoCommentCell.Add(New KeyValuePair(Of Integer, String)(1, "L13"))
             aoCommentCell.Add(New KeyValuePair(Of Integer, String)(2, "E4"))
-            Component.InitComplete.CreateComment(Me.Resources, oWorkbook, Me.workbookManager.CommentCells)
+            My.Component.InitComplete.CreateComment(Me.Resources, oWorkbook, Me.workbookManager.CommentCells)
 
             Dim aoActiveCell As List(Of KeyValuePair(Of Integer, String)) = Me.workbookManager.ActiveCells
             aoActiveCell.Add(New KeyValuePair(Of Integer, String)(1, "A1"))
             aoActiveCell.Add(New KeyValuePair(Of Integer, String)(2, "A3"))
 
-            Component.InitComplete.ActiveCell(Me.Resources, oWorkbook, Me.workbookManager.ActiveCells)
+            My.Component.InitComplete.ActiveCell(Me.Resources, oWorkbook, Me.workbookManager.ActiveCells)
 
             ' The sheet count and names are captured after setup. PreTest compares the
             ' learner's workbook against them, and IsConnectionTxtOK uses item 1.
@@ -323,54 +323,54 @@ Friend Class AU4x8808 : Inherits AssignedUnitModel
         Try
             ' Each check returns the first non-ready state it meets, so later checks assume
             ' the earlier ones passed.
-            unReadyState = Component.PreTest.CommonTasks(Me.Resources)
-            If unReadyState.ReadyState <> (AssignedUnit.ReadyState.EnuReadyState.ecReady) Then
+            unReadyState = My.Component.PreTest.CommonTasks(Me.Resources)
+            If unReadyState.ReadyState <> (AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return unReadyState
             End If
 
-            Component.ApplicationManager.Activate()
+            My.Component.ApplicationManager.Activate()
 
-            unReadyState = Component.PreTest.IsInEditMode(Me.Resources)
-            If unReadyState.ReadyState <> (AssignedUnit.ReadyState.EnuReadyState.ecReady) Then
+            unReadyState = My.Component.PreTest.IsInEditMode(Me.Resources)
+            If unReadyState.ReadyState <> (AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return unReadyState
             End If
 
-            unReadyState = Component.PreTest.GetWorkBook(Me.Resources, oWorkbook, Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Me.Paths)
-            If unReadyState.ReadyState <> (AssignedUnit.ReadyState.EnuReadyState.ecReady) Then
+            unReadyState = My.Component.PreTest.GetWorkBook(Me.Resources, oWorkbook, Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Me.Paths)
+            If unReadyState.ReadyState <> (AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return unReadyState
             End If
 
-            unReadyState = Component.PreTest.IsWorkBookHide(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1"))
-            If unReadyState.ReadyState <> (AssignedUnit.ReadyState.EnuReadyState.ecReady) Then
+            unReadyState = My.Component.PreTest.IsWorkBookHide(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1"))
+            If unReadyState.ReadyState <> (AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return unReadyState
             End If
 
-            unReadyState = Component.PreTest.IsWorkBookActive(Me.Resources, oWorkbook)
-            If unReadyState.ReadyState <> (AssignedUnit.ReadyState.EnuReadyState.ecReady) Then
+            unReadyState = My.Component.PreTest.IsWorkBookActive(Me.Resources, oWorkbook)
+            If unReadyState.ReadyState <> (AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return unReadyState
             End If
 
             ' Sheet count and names must match what InitComplete recorded before any
             ' cell-level check runs.
-            unReadyState = Component.PreTest.IsSheetNumberOK(Me.Resources, oWorkbook, Me.workbookManager.SheetsCount)
-            If unReadyState.ReadyState <> (AssignedUnit.ReadyState.EnuReadyState.ecReady) Then
+            unReadyState = My.Component.PreTest.IsSheetNumberOK(Me.Resources, oWorkbook, Me.workbookManager.SheetsCount)
+            If unReadyState.ReadyState <> (AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return unReadyState
             End If
 
-            unReadyState = Component.PreTest.IsSheetsNameOK(Me.Resources, oWorkbook, Me.workbookManager.SheetsNames)
-            If unReadyState.ReadyState <> (AssignedUnit.ReadyState.EnuReadyState.ecReady) Then
+            unReadyState = My.Component.PreTest.IsSheetsNameOK(Me.Resources, oWorkbook, Me.workbookManager.SheetsNames)
+            If unReadyState.ReadyState <> (AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return unReadyState
             End If
 
-            unReadyState = Component.PreTest.IsCommentOK(Me.Resources, oWorkbook, Me.workbookManager.CommentCells)
-            If unReadyState.ReadyState <> (AssignedUnit.ReadyState.EnuReadyState.ecReady) Then
+            unReadyState = My.Component.PreTest.IsCommentOK(Me.Resources, oWorkbook, Me.workbookManager.CommentCells)
+            If unReadyState.ReadyState <> (AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return unReadyState
             End If
@@ -379,7 +379,7 @@ Friend Class AU4x8808 : Inherits AssignedUnitModel
             ' This check runs last, after the sheet count and names have been matched.
             ' Sheets(2) and SheetsNames(1) are therefore guaranteed to exist when it runs.
             unReadyState = Me.IsConnectionTxtOK(Me.Resources, oWorkbook)
-            If unReadyState.ReadyState <> (AssignedUnit.ReadyState.EnuReadyState.ecReady) Then
+            If unReadyState.ReadyState <> (AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return unReadyState
             End If
@@ -418,7 +418,7 @@ Friend Class AU4x8808 : Inherits AssignedUnitModel
         Try
 
 
-            oRange = CType(CType(Component.ApplicationManager.Application.ActiveWorkbook, Workbook).Sheets(2), Worksheet).Range("A3:G12")
+            oRange = CType(CType(My.Component.ApplicationManager.Application.ActiveWorkbook, Workbook).Sheets(2), Worksheet).Range("A3:G12")
 
             For Each oCell In oRange
 
@@ -430,7 +430,7 @@ Friend Class AU4x8808 : Inherits AssignedUnitModel
                     result.Score = 0
                     result.Message = Me.Resources.GetStringValue("Html_Response_SRF")
                     Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_SRF")
-                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ecReady)
+                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
                 Compteur += 1
 
@@ -457,7 +457,7 @@ Friend Class AU4x8808 : Inherits AssignedUnitModel
             Me.valueCell = Nothing
         End Try
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ecReady)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
     ''' <summary>
     ''' Do the first function that is called at the complete end of the Assigned Unit
@@ -471,14 +471,14 @@ Friend Class AU4x8808 : Inherits AssignedUnitModel
         Dim unReadyState As AssignedUnit.ReadyState
         Tools.TraceHelp.DebutTrace(Me.GetType.ToString, "TestComplete")
         Try
-            unReadyState = Component.TestComplete.CommonTasks(Me.Resources)
+            unReadyState = My.Component.TestComplete.CommonTasks(Me.Resources)
 
-            If unReadyState.ReadyState <> (AssignedUnit.ReadyState.EnuReadyState.ecReady) Then
+            If unReadyState.ReadyState <> (AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 ' When the common tasks report not ready, all working files are closed first.
                 ' A failure to close takes precedence over the original state.
-                If unReadyState.ReadyState = (AssignedUnit.ReadyState.EnuReadyState.ecUneReady) Then
-                    Dim closeFilesState As AssignedUnit.ReadyState = Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If (closeFilesState.ReadyState <> (AssignedUnit.ReadyState.EnuReadyState.ecReady)) Then
+                If unReadyState.ReadyState = (AssignedUnit.ReadyState.EnuReadyState.Ko) Then
+                    Dim closeFilesState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
+                    If (closeFilesState.ReadyState <> (AssignedUnit.ReadyState.EnuReadyState.Ok)) Then
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return closeFilesState
                     End If
@@ -487,26 +487,26 @@ Friend Class AU4x8808 : Inherits AssignedUnitModel
                 Return unReadyState
             End If
 
-            unReadyState = Component.PreTest.IsInEditMode(Me.Resources)
-            If unReadyState.ReadyState <> (AssignedUnit.ReadyState.EnuReadyState.ecReady) Then
+            unReadyState = My.Component.PreTest.IsInEditMode(Me.Resources)
+            If unReadyState.ReadyState <> (AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return unReadyState
             End If
 
-            Component.TestComplete.CloseWorkingFile(Resources, 2, True)
+            My.Component.TestComplete.CloseWorkingFile(Resources, 2, True)
 
-            unReadyState = Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If unReadyState.ReadyState <> (AssignedUnit.ReadyState.EnuReadyState.ecReady) Then
+            unReadyState = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
+            If unReadyState.ReadyState <> (AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return unReadyState
             End If
 
-            Component.TestComplete.RestoreUserParameters(userParameters)
+            My.Component.TestComplete.RestoreUserParameters(userParameters)
 
 
-            unReadyState = Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+            unReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
 
-            If unReadyState.ReadyState <> (AssignedUnit.ReadyState.EnuReadyState.ecReady) Then
+            If unReadyState.ReadyState <> (AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return unReadyState
             End If
@@ -551,7 +551,7 @@ Friend Class AU4x8808 : Inherits AssignedUnitModel
                 oMessageBoxContent.Buttons = MessageBoxButtons.OK
                 oMessageBoxContent.Icon = MessageBoxIcon.Exclamation
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "IsConnectionTxtOK", "ShowDialogAndStartAgain")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ecReadyAndRestart, oMessageBoxContent)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, oMessageBoxContent)
             End If
 
             oQueryTable = oWorksheet.QueryTables.Item(1)
@@ -563,7 +563,7 @@ Friend Class AU4x8808 : Inherits AssignedUnitModel
                 oMessageBoxContent.Buttons = MessageBoxButtons.OK
                 oMessageBoxContent.Icon = MessageBoxIcon.Exclamation
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "IsConnectionTxtOK", "ShowDialogAndStartAgain")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ecReadyAndRestart, oMessageBoxContent)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, oMessageBoxContent)
 
             End If
 
@@ -575,7 +575,7 @@ Friend Class AU4x8808 : Inherits AssignedUnitModel
                 oMessageBoxContent.Buttons = MessageBoxButtons.OK
                 oMessageBoxContent.Icon = MessageBoxIcon.Exclamation
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "IsConnectionTxtOK", "ShowDialogAndStartAgain")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ecReadyAndRestart, oMessageBoxContent)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, oMessageBoxContent)
             End If
 
             If oQueryTable.WorkbookConnection.Name <> Me.Resources.GetStringValue("File_DestinationName_2").Substring(0, Me.Resources.GetStringValue("File_DestinationName_2").Length - 4) Then
@@ -584,7 +584,7 @@ Friend Class AU4x8808 : Inherits AssignedUnitModel
                 oMessageBoxContent.Buttons = MessageBoxButtons.OK
                 oMessageBoxContent.Icon = MessageBoxIcon.Exclamation
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "IsConnectionTxtOK", "ShowDialogAndStartAgain")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ecReadyAndRestart, oMessageBoxContent)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, oMessageBoxContent)
             End If
 
 
@@ -595,7 +595,7 @@ Friend Class AU4x8808 : Inherits AssignedUnitModel
                 oMessageBoxContent.Buttons = MessageBoxButtons.OK
                 oMessageBoxContent.Icon = MessageBoxIcon.Exclamation
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "IsConnectionTxtOK", "ShowDialogAndStartAgain")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ecReadyAndRestart, oMessageBoxContent)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, oMessageBoxContent)
             End If
 
 
@@ -620,7 +620,7 @@ Friend Class AU4x8808 : Inherits AssignedUnitModel
                 oMessageBoxContent.Buttons = MessageBoxButtons.OK
                 oMessageBoxContent.Icon = MessageBoxIcon.Exclamation
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "IsConnectionTxtOK", "ShowDialogAndStartAgain")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ecReadyAndRestart, oMessageBoxContent)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, oMessageBoxContent)
             End If
 
 
@@ -639,7 +639,7 @@ Friend Class AU4x8808 : Inherits AssignedUnitModel
             oName = Nothing
         End Try
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "IsConnectionTxtOK", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ecReady)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
 

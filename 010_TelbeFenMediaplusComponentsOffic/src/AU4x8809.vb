@@ -53,7 +53,7 @@ Friend Class AU4x8809
         TraceHelp.DebutTrace(Me.GetType.ToString, "PreInit")
         Try
             Dim versionResult As AssignedUnit.ReadyState = My.Component.PreInit.IsValidApplication(Resources)
-            If versionResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If versionResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return versionResult
             End If
@@ -88,7 +88,7 @@ Friend Class AU4x8809
             ' instanciation des variables
             Dim sourceFiles As New Client.Plugin.Base.Component.FolderInfos With {
                 .SourceFolder = Paths.SourceFilePath,
-                .DestinationFolder = Paths.ItemWorkingFilePath(Resources)
+                .DestinationFolder = Paths.WorkingFolder(Resources)
             }
             ' File_DestinationName_1 is the same key used to open the copy below and to locate
             ' it in PreTest, so the copied name and the looked-up name always agree.
@@ -114,7 +114,7 @@ Friend Class AU4x8809
                 My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Microsoft.Office.Interop.Excel.XlWindowState.xlMaximized
             End If
 
-            My.Component.Init.FinalTasks(Paths.ItemWorkingFilePath(Resources))
+            My.Component.Init.FinalTasks(Paths.WorkingFolder(Resources))
         Catch ex As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
             Throw
@@ -191,7 +191,7 @@ Friend Class AU4x8809
         TraceHelp.DebutTrace(Me.GetType.ToString, "PreTest")
         Try
             validationResult = My.Component.PreTest.CommonTasks(Resources)
-            If validationResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If validationResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return validationResult
             End If
@@ -200,49 +200,49 @@ Friend Class AU4x8809
 
             ' Verification que la cellule active n'est pas en mode Edit
             validationResult = My.Component.PreTest.IsInEditMode(Resources)
-            If validationResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If validationResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return validationResult
             End If
 
             ' Vérification de l'ouverture du workbook
             validationResult = My.Component.PreTest.GetWorkBook(Resources, workBook, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If validationResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If validationResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return validationResult
             End If
 
             ' Verification de la visilibité du workbook
             validationResult = My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
-            If validationResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If validationResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return validationResult
             End If
 
             ' Verification du workbook actif
             validationResult = My.Component.PreTest.IsWorkBookActive(Resources, workBook)
-            If validationResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If validationResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return validationResult
             End If
 
             ' Verification du nombre de feuilles
             validationResult = My.Component.PreTest.IsSheetNumberOK(Resources, workBook, workbookManager.SheetsCount)
-            If validationResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If validationResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return validationResult
             End If
 
             ' Verification des noms de feuille
             validationResult = My.Component.PreTest.IsSheetsNameOK(Resources, workBook, workbookManager.SheetsNames)
-            If validationResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If validationResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return validationResult
             End If
 
             ' Verification des commentaires
             validationResult = My.Component.PreTest.IsCommentOK(Resources, workBook, workbookManager.CommentCells)
-            If validationResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If validationResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return validationResult
             End If
@@ -286,7 +286,7 @@ Friend Class AU4x8809
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Verif name custom property
@@ -294,7 +294,7 @@ Friend Class AU4x8809
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Verif si le type est un booléen
@@ -302,7 +302,7 @@ Friend Class AU4x8809
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Scoring is all or nothing: 100 only when all three checks pass, 0 at the first
@@ -330,7 +330,7 @@ Friend Class AU4x8809
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
         ' Ready only means the check ran; the learner's outcome is carried in result.Score and
         ' result.Message, so a score of 0 still returns Ready.
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As AssignedUnit.ReadyState
@@ -338,12 +338,12 @@ Friend Class AU4x8809
         Try
             Dim testCumpleteValidation As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Resources)
 
-            If testCumpleteValidation.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If testCumpleteValidation.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' An ItemCompleted state still needs the working folders emptied before it is
                 ' passed back; every other non-Ready state is returned unchanged.
-                If testCumpleteValidation.ReadyState = AssignedUnit.ReadyState.EnuReadyState.ItemCompleted Then
-                    Dim closeAllFilesToJalralorFooders As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.ItemWorkingFilePath(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If closeAllFilesToJalralorFooders.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                If testCumpleteValidation.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                    Dim closeAllFilesToJalralorFooders As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
+                    If closeAllFilesToJalralorFooders.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return closeAllFilesToJalralorFooders
                     End If
@@ -354,14 +354,14 @@ Friend Class AU4x8809
 
             ' Verification que la cellule active n'est pas en mode Edit
             testCumpleteValidation = My.Component.PreTest.IsInEditMode(Resources)
-            If testCumpleteValidation.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If testCumpleteValidation.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return testCumpleteValidation
             End If
 
             My.Component.TestComplete.CloseWorkingFile(Resources, 1, True)
             testCumpleteValidation = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If testCumpleteValidation.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If testCumpleteValidation.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return testCumpleteValidation
             End If
@@ -370,8 +370,8 @@ Friend Class AU4x8809
             ' files are closed, and only on this path; the early returns above skip it.
             My.Component.TestComplete.RestoreUserParameters(Me.userParameters)
 
-            testCumpleteValidation = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.ItemWorkingFilePath(Resources), Paths.TemplateFolder(Resources), Resources)
-            If testCumpleteValidation.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            testCumpleteValidation = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
+            If testCumpleteValidation.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return testCumpleteValidation
             End If

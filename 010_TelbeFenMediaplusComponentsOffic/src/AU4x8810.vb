@@ -115,7 +115,7 @@ Friend Class AU4x8810
             oFolderInfos.SourceFolder = Paths.SourceFilePath
             ' The resource key File_DestinationName_1 also locates the working file in PreTest and
             ' Init, so the name must stay the same in all three places.
-            oFolderInfos.DestinationFolder = Paths.DestinationFolder(Resources)
+            oFolderInfos.DestinationFolder = Paths.WorkingFolder(Resources)
 
             'Initialisation des noms de tous les fichiers à copier dans le répertoire cible 
             oFileInfos = New FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
@@ -134,7 +134,7 @@ Friend Class AU4x8810
                 My.Component.ApplicationManager.Application.ActiveWindow.WindowState = ExcelInterop.XlWindowState.xlMaximized
             End If
 
-            My.Component.Init.FinalTasks(Paths.DestinationFolder(Resources))
+            My.Component.Init.FinalTasks(Paths.WorkingFolder(Resources))
 
 		Catch ex As WindowsApplicationException
 			FinTrace(Me.GetType.ToString, "Init")
@@ -365,7 +365,7 @@ Friend Class AU4x8810
 				' before returning. Any other failing state returns without closing anything.
 				If retval.ReadyState = 0 Then
 					'Fermer aussi les modèles JalralorSurDemande si Template pas bon
-                    Dim retvalClose As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.DestinationFolder(Resources), Paths.TemplateFolder(Resources), Resources)
+                    Dim retvalClose As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
 					If retvalClose.ReadyState <> 1 Then
 						FinTrace(Me.GetType.ToString, "TestComplete")
 						Return retvalClose
@@ -395,7 +395,7 @@ Friend Class AU4x8810
             My.Component.TestComplete.RestoreUserParameters(oUserParameters)
 
             'Fermture des classeurs ouverts maintenant par l'utilisateur dans le repertoire de travail et de Templates
-            retval = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.DestinationFolder(Resources), Paths.TemplateFolder(Resources), Resources)
+            retval = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
             If retval.ReadyState <> 1 Then
                 FinTrace(Me.GetType.ToString, "TestComplete")
                 Return retval

@@ -46,7 +46,7 @@ Friend Class AU4x8811
             Dim ro As Base.AssignedUnit.ReadyState = My.Component.PreInit.IsValidApplication(Resources)
             ' When the application is not ready, its state is returned at once and no common tasks
             ' run.
-            If ro.ReadyState <> Base.AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If ro.ReadyState <> Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return ro
             End If
@@ -242,7 +242,7 @@ Friend Class AU4x8811
             ' NON  : supprimer ces lignes
             ' -------------------------------
             Dim ro As Base.AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks(Resources)
-            If ro.ReadyState <> Base.AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If ro.ReadyState <> Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ro
             End If
@@ -257,7 +257,7 @@ Friend Class AU4x8811
             ' Traitement automatique : Ne pas modifier
             ' --------------------------------------------------------------
             ro = My.Component.PreTest.IsInEditMode(Resources)
-            If ro.ReadyState <> Base.AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If ro.ReadyState <> Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ro
             End If
@@ -269,7 +269,7 @@ Friend Class AU4x8811
             ro = My.Component.PreTest.GetWorkBook(Resources, objWorkbook, Paths.WorkingFile(Resources, CType(Resources, Base.V1.ResourceManager).GetStringValue("File_DestinationName_1")), Paths)
             ' objWorkbook starts as Nothing and is not assigned anywhere else in this method; the
             ' checks below use whatever this call leaves in it.
-            If ro.ReadyState <> Base.AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If ro.ReadyState <> Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ro
             End If
@@ -280,7 +280,7 @@ Friend Class AU4x8811
             ' NON : Supprimer ces lignes
             ' --------------------------------------------------------------
             ro = My.Component.PreTest.IsWorkBookHide(Resources, CType(Resources, Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
-            If ro.ReadyState <> Base.AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If ro.ReadyState <> Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ro
             End If
@@ -290,7 +290,7 @@ Friend Class AU4x8811
             'Traitement automatique Ne pas modifier
             ' ------------------------------------------------------------------------------------
             ro = My.Component.PreTest.IsWorkBookActive(Resources, objWorkbook)
-            If ro.ReadyState <> Base.AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If ro.ReadyState <> Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ro
             End If
@@ -301,7 +301,7 @@ Friend Class AU4x8811
             ' NON : Supprimer ces lignes
             ' ------------------------------------------------------------------------------------
             ro = My.Component.PreTest.IsSheetNumberOK(Resources, objWorkbook, workbookManager.SheetsCount)
-            If ro.ReadyState <> Base.AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If ro.ReadyState <> Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ro
             End If
@@ -312,7 +312,7 @@ Friend Class AU4x8811
             ' NON : Supprimer ces lignes
             ' ------------------------------------------------------------------------------------
             ro = My.Component.PreTest.IsSheetsNameOK(Resources, objWorkbook, workbookManager.SheetsNames)
-            If ro.ReadyState <> Base.AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If ro.ReadyState <> Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ro
             End If
@@ -323,7 +323,7 @@ Friend Class AU4x8811
             ' NON : Supprimer ces lignes
             '' -----------------------------------------------------------------------------------------------------------------------------
             ro = My.Component.PreTest.IsSheetActive(Resources, objWorkbook.Worksheets(2))
-            If ro.ReadyState <> Base.AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If ro.ReadyState <> Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ro
             End If
@@ -334,7 +334,7 @@ Friend Class AU4x8811
             ' NON : Supprimer ces lignes
             ' ------------------------------------------------------------------------------------
             ro = My.Component.PreTest.IsCommentOK(Resources, objWorkbook, workbookManager.CommentCells)
-            If ro.ReadyState <> Base.AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If ro.ReadyState <> Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ro
             End If
@@ -381,13 +381,13 @@ Friend Class AU4x8811
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
                 ' A wrong answer is still a normal outcome with score 0, so the state is Ready;
                 ' only exceptions signal a failure of the step itself.
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.enuReadyState.Ready)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.enuReadyState.Ok)
             End If
             If IsUnlockedOthersCells(xlsSheet) Then
                 result.Score = 0
                 result.Message = CType(Resources, Base.V1.ResourceManager).GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.enuReadyState.Ready)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.enuReadyState.Ok)
             End If
             ' Full score requires both conditions: the inner block fully unlocked and the whole
             ' frame fully locked.
@@ -408,7 +408,7 @@ Friend Class AU4x8811
             xlsRange = Nothing
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.enuReadyState.Ready)
+        Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.enuReadyState.Ok)
     End Function
 
 #End Region
@@ -424,14 +424,14 @@ Friend Class AU4x8811
             ' NON  : supprimer ces lignes
             ' -------------------------------
             Dim ro As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Resources)
-            If ro.ReadyState <> Base.AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If ro.ReadyState <> Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 ' Only a NotReady state closes the files in the working and template folders
                 ' before returning; any other state that is not Ready is returned with the files
                 ' left open.
-                If ro.ReadyState = Base.AssignedUnit.ReadyState.enuReadyState.NotReady Then
+                If ro.ReadyState = Base.AssignedUnit.ReadyState.enuReadyState.Ko Then
                     Dim roClose As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     ' If closing fails, its state is returned in place of the original one.
-                    If roClose.ReadyState <> Base.AssignedUnit.ReadyState.enuReadyState.Ready Then
+                    If roClose.ReadyState <> Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return roClose
                     End If
@@ -444,7 +444,7 @@ Friend Class AU4x8811
             'Vérification du mode d'édition
             '---------------------------------------------
             ro = My.Component.PreTest.IsInEditMode(Resources)
-            If ro.ReadyState <> Base.AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If ro.ReadyState <> Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return ro
             End If
@@ -460,7 +460,7 @@ Friend Class AU4x8811
             ' Traitement automatique : Ne pas modifier
             ' ---------------------------------------------
             ro = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If ro.ReadyState <> Base.AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If ro.ReadyState <> Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return ro
             End If
@@ -477,7 +477,7 @@ Friend Class AU4x8811
             ' Traitement automatique
             ' -------------------------------
             ro = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-            If ro.ReadyState <> Base.AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If ro.ReadyState <> Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return ro
             End If

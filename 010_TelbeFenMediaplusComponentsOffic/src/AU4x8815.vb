@@ -83,7 +83,7 @@ Friend Class AU4x8815
             'On verifie si la classe est lancee par un bon executable
             Dim oReturnState As AssignedUnit.ReadyState = My.Component.PreInit.IsValidApplication(Resources)
             ' An early return here leaves userParameters as Nothing.
-            If oReturnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.RS_Ok Then
+            If oReturnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Affichage message fin methode 
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit") 'methode PreInitAssUnit
                 Return oReturnState
@@ -277,7 +277,7 @@ Friend Class AU4x8815
             '1_a
             'Phase 1: test de fermeture
             Dim returnState As AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks(Resources)
-            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.RS_Ok Then
+            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Affichage message fin methode 
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest") 'methode PreTest
 
@@ -293,7 +293,7 @@ Friend Class AU4x8815
             returnState = My.Component.PreTest.IsInEditMode(Resources)
             ' Excel refuses automation calls while a cell is being edited, so this test must
             ' come before the workbook calls that follow.
-            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.RS_Ok Then
+            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Affichage message fin methode 
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest") 'methode PreTest
 
@@ -303,7 +303,7 @@ Friend Class AU4x8815
 
             'si le WorkBook est ouvert, il devient workbook 
             returnState = My.Component.PreTest.GetWorkBook(Resources, workbook, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.RS_Ok Then
+            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Affichage message fin methode 
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest") 'methode PreTest
 
@@ -315,7 +315,7 @@ Friend Class AU4x8815
             returnState = My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
             ' Looks the workbook up by the destination file name, the same name Init used when
             ' copying.
-            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.RS_Ok Then
+            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Affichage message fin methode 
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest") 'methode PreTest
 
@@ -325,7 +325,7 @@ Friend Class AU4x8815
 
             'test si le WorkBook est actif et alerte l'utilisateur sinon 
             returnState = My.Component.PreTest.IsWorkBookActive(Resources, workbook)
-            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.RS_Ok Then
+            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Affichage message fin methode 
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest") 'methode PreTest
 
@@ -340,7 +340,7 @@ Friend Class AU4x8815
             returnState = My.Component.PreTest.IsSheetNumberOK(Resources, workbook, workbookManager.SheetsCount)
             ' Compared with the count recorded in InitComplete. If the learner adds or deletes
             ' a sheet, this check stops the phase.
-            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.RS_Ok Then
+            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Affichage message fin methode 
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest") 'methode PreTest
 
@@ -351,7 +351,7 @@ Friend Class AU4x8815
             'Verification des noms des Sheets
             returnState = My.Component.PreTest.IsSheetsNameOK(Resources, workbook, workbookManager.SheetsNames)
             ' Compared with the names recorded in InitComplete, in sheet order.
-            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.RS_Ok Then
+            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Affichage message fin methode 
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest") 'methode PreTest
 
@@ -362,7 +362,7 @@ Friend Class AU4x8815
             'Verification des Commentaires
             ' commentaires ajoutés aux differentes sheets et aux differentes cellules
             returnState = My.Component.PreTest.IsCommentOK(Resources, workbook, workbookManager.CommentCells)
-            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.RS_Ok Then
+            If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Affichage message fin methode 
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest") 'methode PreTest
 
@@ -419,7 +419,7 @@ Friend Class AU4x8815
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_SRF") 'methode Test
 
                 'Retour de la valeur de retour 
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.RS_Ok)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             End If
 
@@ -447,7 +447,7 @@ Friend Class AU4x8815
         TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Ok") 'methode Test
 
         'Retour de la valeur de retour
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.RS_Ok)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     ''' <summary>
@@ -463,14 +463,14 @@ Friend Class AU4x8815
             Dim oReturnState As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Resources)
             ' Only RS_NotInitialized also triggers closing the files in the folders. If that
             ' cleanup fails, its state is returned instead of the original one.
-            If oReturnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.RS_Ok Then
+            If oReturnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Fermeture des document cree en utilisant l'automation
-                If oReturnState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.RS_NotInitialized Then
+                If oReturnState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     ' Uses the same two folders as the normal cleanup further down.
                     Dim oAdditionalReturnState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), _
                                                                                                                                 Paths.TemplateFolder(Resources), _
                                                                                                                                 Resources)
-                    If oAdditionalReturnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.RS_Ok Then
+                    If oAdditionalReturnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return oAdditionalReturnState
                     End If
@@ -484,7 +484,7 @@ Friend Class AU4x8815
             oReturnState = My.Component.PreTest.IsInEditMode(Resources)
             ' The same edit-mode test as PreTest. Files cannot be closed while Excel is
             ' editing a cell.
-            If oReturnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.RS_Ok Then
+            If oReturnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Affichage message fin methode 
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete") 'methode TestComplete
 
@@ -498,7 +498,7 @@ Friend Class AU4x8815
             'Fermeture des différents fichiers ouverts dans le contexte des exercice JALRALOR
             oReturnState = My.Component.TestComplete.CloseOtherFiles(Resources)
             ' If this returns early, RestoreUserParameters below does not run.
-            If oReturnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.RS_Ok Then
+            If oReturnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Affichage message fin methode 
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete") 'methode TestComplete
 
@@ -515,7 +515,7 @@ Friend Class AU4x8815
                                                                               Resources)
             ' Runs after the user parameters have been restored, so a failure here still
             ' leaves them restored.
-            If oReturnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.RS_Ok Then
+            If oReturnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Affichage message fin methode 
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete") 'methode TestComplete
 

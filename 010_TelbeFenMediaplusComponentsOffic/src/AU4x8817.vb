@@ -76,7 +76,7 @@ Friend Class AU4x8817
             ' If the application is not valid, this returns early and userParameters stays
             ' Nothing. TestComplete later restores whatever is stored there.
             readState = My.Component.PreInit.IsValidApplication(Resources)
-            If readState.ReadyState <> ReadyState.EnuReadyState.True Then
+            If readState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return readState
             End If
@@ -242,7 +242,7 @@ Friend Class AU4x8817
             ' Reordering them changes which state the learner sees when several checks would
             ' fail.
             prmiReadyState = My.Component.PreTest.CommonTasks(Resources)
-            If prmiReadyState.ReadyState <> ReadyState.EnuReadyState.True Then
+            If prmiReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(MyBase.GetType.ToString, "PreTest")
                 Return prmiReadyState
             End If
@@ -250,7 +250,7 @@ Friend Class AU4x8817
             My.Component.ApplicationManager.Activate()
 
             prmiReadyState = My.Component.PreTest.IsInEditMode(Resources)
-            If prmiReadyState.ReadyState <> ReadyState.EnuReadyState.True Then
+            If prmiReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(MyBase.GetType.ToString, "PreTest")
                 Return prmiReadyState
             End If
@@ -258,37 +258,37 @@ Friend Class AU4x8817
             ' prmiWorkBook starts as Nothing here. The later checks use the value it holds
             ' after this call.
             prmiReadyState = My.Component.PreTest.GetWorkBook(Resources, prmiWorkBook, Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If prmiReadyState.ReadyState <> ReadyState.EnuReadyState.True Then
+            If prmiReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return prmiReadyState
             End If
 
             prmiReadyState = My.Component.PreTest.IsWorkBookHide(Resources, Me.Resources.GetStringValue("File_DestinationName_1"))
-            If prmiReadyState.ReadyState <> ReadyState.EnuReadyState.True Then
+            If prmiReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return prmiReadyState
             End If
 
             prmiReadyState = My.Component.PreTest.IsWorkBookActive(Resources, prmiWorkBook)
-            If prmiReadyState.ReadyState <> ReadyState.EnuReadyState.True Then
+            If prmiReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return prmiReadyState
             End If
 
             prmiReadyState = My.Component.PreTest.IsSheetNumberOK(Resources, prmiWorkBook, Me.workbookManager.SheetsCount)
-            If prmiReadyState.ReadyState <> ReadyState.EnuReadyState.True Then
+            If prmiReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(MyBase.GetType.ToString, "PreTest")
                 Return prmiReadyState
             End If
 
             prmiReadyState = My.Component.PreTest.IsSheetsNameOK(Resources, prmiWorkBook, Me.workbookManager.SheetsNames)
-            If prmiReadyState.ReadyState <> ReadyState.EnuReadyState.True Then
+            If prmiReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(MyBase.GetType.ToString, "PreTest")
                 Return prmiReadyState
             End If
 
             prmiReadyState = My.Component.PreTest.IsCommentOK(Resources, prmiWorkBook, Me.workbookManager.CommentCells)
-            If prmiReadyState.ReadyState <> ReadyState.EnuReadyState.True Then
+            If prmiReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(MyBase.GetType.ToString, "PreTest")
                 Return prmiReadyState
             End If
@@ -353,7 +353,7 @@ Friend Class AU4x8817
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
                 ' True means the test completed with a score; a failed attempt is not an error
                 ' state.
-                Return New ReadyState(ReadyState.EnuReadyState.True)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End Try
 
             If isMacroNonStopped = True Then
@@ -361,7 +361,7 @@ Friend Class AU4x8817
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New ReadyState(ReadyState.EnuReadyState.True)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' 100 is given only when the macro ran and recording was stopped.
@@ -383,7 +383,7 @@ Friend Class AU4x8817
 
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New ReadyState(ReadyState.EnuReadyState.True)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
     End Function
 
 #End Region
@@ -395,15 +395,15 @@ Friend Class AU4x8817
         TraceHelp.DebutTrace(Me.GetType.ToString, "TestComplete")
         Try
             Dim prmiReadyState As ReadyState = My.Component.TestComplete.CommonTasks(Resources)
-            If prmiReadyState.ReadyState <> ReadyState.EnuReadyState.True Then
+            If prmiReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' Only a False state closes the files in the working and template folders
                 ' before returning. Any other non-True state returns with no cleanup and with
                 ' user parameters not restored.
-                If prmiReadyState.ReadyState = ReadyState.EnuReadyState.False Then
+                If prmiReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
                     Dim pmriReadyState2 As ReadyState
                     pmriReadyState2 = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
 
-                    If pmriReadyState2.ReadyState <> ReadyState.EnuReadyState.True Then
+                    If pmriReadyState2.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(MyBase.GetType.ToString, "TestComplete")
                         Return pmriReadyState2
                     End If
@@ -415,7 +415,7 @@ Friend Class AU4x8817
             ' An edit-mode state stops TestComplete before recording is stopped or any file is
             ' closed.
             prmiReadyState = My.Component.PreTest.IsInEditMode(Me.Resources)
-            If prmiReadyState.ReadyState <> ReadyState.EnuReadyState.True Then
+            If prmiReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return prmiReadyState
             End If
@@ -431,7 +431,7 @@ Friend Class AU4x8817
             ' If closing the other files fails, this returns before RestoreUserParameters, so
             ' the saved parameters are not put back.
             prmiReadyState = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If prmiReadyState.ReadyState <> ReadyState.EnuReadyState.True Then
+            If prmiReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(MyBase.GetType.ToString, "TestComplete")
                 Return prmiReadyState
             End If
@@ -440,7 +440,7 @@ Friend Class AU4x8817
 
             prmiReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
 
-            If prmiReadyState.ReadyState <> ReadyState.EnuReadyState.True Then
+            If prmiReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(MyBase.GetType.ToString, "TestComplete")
                 Return prmiReadyState
             End If

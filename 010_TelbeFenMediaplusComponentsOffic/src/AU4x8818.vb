@@ -368,7 +368,7 @@ Class AU4x8818
                     TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_H")
                     ' A failed exercise is still a completed test. It returns score 0 with
                     ' ReadyEnabled rather than throwing.
-                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyEnabled)
+                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
                 ' Verifie que l'eleve a insere une seule toupie
                 ' -----------------------------------------------------------
@@ -376,14 +376,14 @@ Class AU4x8818
                     result.Score = 0
                     result.Message = Resources.GetStringValue("Html_Response_SRF")
                     TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyEnabled)
+                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
 
                 If nombreToupies > 1 Then
                     result.Score = 0
                     result.Message = Resources.GetStringValue("Html_Response_B")
                     TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyEnabled)
+                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
 
                 ' Verifie l'emplacement de la toupie
@@ -393,7 +393,7 @@ Class AU4x8818
                     result.Score = 0
                     result.Message = Resources.GetStringValue("Html_Response_C")
                     TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyEnabled)
+                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
 
                 ' Verifie si la toupie valide les params demandées
@@ -405,7 +405,7 @@ Class AU4x8818
                     result.Score = 0
                     result.Message = Resources.GetStringValue("Html_Response_D")
                     TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
-                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyEnabled)
+                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
 
                 ' Verifie que l'eleve a insere une seule case à cocher
@@ -414,13 +414,13 @@ Class AU4x8818
                     result.Score = 0
                     result.Message = Resources.GetStringValue("Html_Response_E")
                     TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_E")
-                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyEnabled)
+                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
                 If nombreCasesACocher > 1 Then
                     result.Score = 0
                     result.Message = Resources.GetStringValue("Html_Response_F")
                     TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_F")
-                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyEnabled)
+                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
 
                 ' Verifie l'emplacement de la case à cocher
@@ -430,7 +430,7 @@ Class AU4x8818
                     result.Score = 0
                     result.Message = Resources.GetStringValue("Html_Response_G")
                     TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_G")
-                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyEnabled)
+                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
 
                 ' -----------------------------------------------
@@ -459,7 +459,7 @@ Class AU4x8818
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
         ' Reached only when every check above has passed.
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyEnabled)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 #End Region
 
@@ -475,10 +475,10 @@ Class AU4x8818
             Dim applicationState As ReadyState = My.Component.TestComplete.CommonTasks(Resources)
             ' If the common tasks report ReadyDisabled, the Jalralor folders are still cleaned
             ' before returning. A cleanup failure takes priority over the common-task state.
-            If Not (applicationState.ReadyState = ReadyState.EnuReadyState.ReadyEnabled) Then
-                If applicationState.ReadyState = ReadyState.EnuReadyState.ReadyDisabled Then
+            If Not (applicationState.ReadyState = ReadyState.EnuReadyState.Ok) Then
+                If applicationState.ReadyState = ReadyState.EnuReadyState.Ko Then
                     Dim folderState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If Not (folderState.ReadyState = ReadyState.EnuReadyState.ReadyEnabled) Then
+                    If Not (folderState.ReadyState = ReadyState.EnuReadyState.Ok) Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return folderState
                     End If
@@ -502,7 +502,7 @@ Class AU4x8818
             ' --------------------------------------------------------
             Dim state As ReadyState
             state = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If Not (state.ReadyState = ReadyState.EnuReadyState.ReadyEnabled) Then
+            If Not (state.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return state
             End If
@@ -515,7 +515,7 @@ Class AU4x8818
             ' ------------------------------------------------------------------------------------------------
             state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
 
-            If Not (state.ReadyState = ReadyState.EnuReadyState.ReadyEnabled) Then
+            If Not (state.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return state
             End If

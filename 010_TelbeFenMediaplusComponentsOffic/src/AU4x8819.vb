@@ -49,7 +49,7 @@ Friend Class AU4x8819
             myReadyState = My.Component.PreInit.IsValidApplication(Resources)
             ' When the application is not valid, this returns before the common tasks and
             ' before user parameters are saved.
-            If myReadyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyToComplete Then
+            If myReadyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return myReadyState
             End If
@@ -220,7 +220,7 @@ Friend Class AU4x8819
 
             '~~> Perform any common PreTest task
             myReadyState = My.Component.PreTest.CommonTasks(Resources)
-            If myReadyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyToComplete Then
+            If myReadyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return myReadyState
             End If
@@ -228,43 +228,43 @@ Friend Class AU4x8819
             My.Component.ApplicationManager.Activate()
 
             myReadyState = My.Component.PreTest.IsInEditMode(Resources)
-            If myReadyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyToComplete Then
+            If myReadyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return myReadyState
             End If
 
             myReadyState = My.Component.PreTest.GetWorkBook(Resources, oWb, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If myReadyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyToComplete Then
+            If myReadyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return myReadyState
             End If
 
             myReadyState = My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
-            If myReadyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyToComplete Then
+            If myReadyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return myReadyState
             End If
 
             myReadyState = My.Component.PreTest.IsWorkBookActive(Resources, oWb)
-            If myReadyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyToComplete Then
+            If myReadyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return myReadyState
             End If
 
             myReadyState = My.Component.PreTest.IsSheetNumberOK(Resources, oWb, workbookManager.SheetsCount)
-            If myReadyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyToComplete Then
+            If myReadyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return myReadyState
             End If
 
             myReadyState = My.Component.PreTest.IsSheetsNameOK(Resources, oWb, workbookManager.SheetsNames)
-            If myReadyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyToComplete Then
+            If myReadyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return myReadyState
             End If
 
             myReadyState = My.Component.PreTest.IsCommentOK(Resources, oWb, workbookManager.CommentCells)
-            If myReadyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyToComplete Then
+            If myReadyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return myReadyState
             End If
@@ -272,20 +272,20 @@ Friend Class AU4x8819
             ' These ranges on the first sheet must hold valid content, and B6 must be empty,
             ' before Test runs. Test only inspects locking, not values.
             myReadyState = My.Component.PreTest.IsValidCell(Resources, oWb.Sheets(1), New String() {"B5:E5", "B4:E4"})
-            If myReadyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyToComplete Then
+            If myReadyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return myReadyState
             End If
 
             myReadyState = My.Component.PreTest.IsEmptyCell(Resources, oWb.Sheets(1), New String() {"B6"})
-            If myReadyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyToComplete Then
+            If myReadyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return myReadyState
             End If
 
             ' The controls are looked up on sheet 1, the same sheet InitComplete scanned.
             myReadyState = My.Component.PreTest.IsShapeOK(Resources, oWb, 1, workbookManager.Shape)
-            If myReadyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyToComplete Then
+            If myReadyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return myReadyState
             End If
@@ -336,7 +336,7 @@ Friend Class AU4x8819
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_SRF")
-                Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyToComplete)
+                Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' B6 is the one input cell that must stay unlocked. It is a single cell, so Locked
@@ -345,7 +345,7 @@ Friend Class AU4x8819
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_SRF")
-                Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyToComplete)
+                Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Either control being unlocked fails the test, and it gets its own message
@@ -356,7 +356,7 @@ Friend Class AU4x8819
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_A")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_A")
-                Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyToComplete)
+                Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             '~~> Everything was OK => Score = 100
@@ -377,7 +377,7 @@ Friend Class AU4x8819
         End Try
 
         TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
-        Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyToComplete)
+        Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -388,14 +388,14 @@ Friend Class AU4x8819
         Try
             Dim myReadyState As Plugin.Base.AssignedUnit.ReadyState
             myReadyState = My.Component.TestComplete.CommonTasks(Resources)
-            If myReadyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyToComplete Then
+            If myReadyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On abort, files in the working and template folders are closed before the
                 ' abort state is returned. If that cleanup itself fails, its state is returned
                 ' instead of the abort.
-                If myReadyState.ReadyState = Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyToAbort Then
+                If myReadyState.ReadyState = Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim myReadyState2 As Plugin.Base.AssignedUnit.ReadyState
                     myReadyState2 = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If myReadyState2.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyToComplete Then
+                    If myReadyState2.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return myReadyState2
                     End If
@@ -405,7 +405,7 @@ Friend Class AU4x8819
             End If
 
             myReadyState = My.Component.PreTest.IsInEditMode(Resources)
-            If myReadyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyToComplete Then
+            If myReadyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return myReadyState
             End If
@@ -414,7 +414,7 @@ Friend Class AU4x8819
             ' stop this phase here.
             My.Component.TestComplete.CloseWorkingFile(Resources)
             myReadyState = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If myReadyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyToComplete Then
+            If myReadyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return myReadyState
             End If
@@ -422,7 +422,7 @@ Friend Class AU4x8819
             ' userParameters is still Nothing at this point.
             My.Component.TestComplete.RestoreUserParameters(userParameters)
             myReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-            If myReadyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyToComplete Then
+            If myReadyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return myReadyState
             End If

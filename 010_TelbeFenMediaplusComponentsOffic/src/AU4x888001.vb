@@ -79,7 +79,7 @@ Friend Class AU4x888001
 
             ' A missing file ends the phase with the not-ready state before any container is
             ' opened, and the base PreInit is not called.
-            If lblnIsReady.ReadyState <> ReadyState.EnuReadyState.rdyIsReady Then
+            If lblnIsReady.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return lblnIsReady
             Else
                 My.Component.ApplicationManager.InitHtmlContainer(Me.Resources.Title)
@@ -213,7 +213,7 @@ Friend Class AU4x888001
 
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
         ' The state is ready even for a wrong answer. The outcome is carried in result.Score.
-        Return New ReadyState(ReadyState.EnuReadyState.rdyIsReady)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
     End Function
 #End Region
 

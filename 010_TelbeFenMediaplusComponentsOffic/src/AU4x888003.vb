@@ -73,7 +73,7 @@ Friend Class AU4x888003
 
             ' A missing page returns its non-Good state immediately. The container is then
             ' never created and the base PreInit is skipped, although Finally still runs.
-            If oRs.ReadyState <> AuC.ReadyState.enuReadyState.Good Then
+            If oRs.ReadyState <> AuC.ReadyState.enuReadyState.Ok Then
                 Return oRs
             End If
 
@@ -191,7 +191,7 @@ Friend Class AU4x888003
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
         ' Good is returned for either score, because a wrong answer is a result, not a
         ' failure.
-        Return New AuC.ReadyState(AuC.ReadyState.enuReadyState.Good)
+        Return New AuC.ReadyState(AuC.ReadyState.enuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As AuC.ReadyState

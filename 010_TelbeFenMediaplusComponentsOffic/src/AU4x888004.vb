@@ -71,7 +71,7 @@ Friend Class AU4x888004
 
             ' A missing page ends PreInit here with its own state, without creating the
             ' container or calling the base PreInit.
-            If oRs.ReadyState <> AuC.ReadyState.enuReadyState.Good Then
+            If oRs.ReadyState <> AuC.ReadyState.enuReadyState.Ok Then
                 Return oRs
             End If
 
@@ -183,7 +183,7 @@ Friend Class AU4x888004
 
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
         ' Returned for both scores; a wrong answer is not an error state.
-        Return New AuC.ReadyState(AuC.ReadyState.enuReadyState.Good)
+        Return New AuC.ReadyState(AuC.ReadyState.enuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As AuC.ReadyState

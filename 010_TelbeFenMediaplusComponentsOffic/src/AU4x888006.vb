@@ -77,7 +77,7 @@ Friend Class AU4x888006
             Dim oReadyState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.PreInit.IsHtmlFileExist(comAu.CombineUrl(Paths.BaseAnimatedAusUri, Resources.GetStringValue("Var_AnimComp_Reference"), Resources.GetStringValue("HtmlContainer_FileName")), Resources)
             ' A missing page returns the not-ready state as it is, before any container is
             ' created and without calling MyBase.PreInit.
-            If oReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If oReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return oReadyState
             End If
 
@@ -238,7 +238,7 @@ Friend Class AU4x888006
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
 
         ' On arrete ici le lancement, le pushback bloque la progression du bouton suivant
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
 #End Region

@@ -81,7 +81,7 @@ Friend Class AU4x888010
             oReadyState = My.Component.PreInit.IsHtmlFileExist(osyCommon.CombineUrl(Paths.BaseAnimatedAusUri, New String() {Resources.GetStringValue("Var_AnimComp_Reference"), Resources.GetStringValue("HtmlContainer_FileName")}), Resources)
             ' When the page is missing, the state is returned at once, and neither the HTML
             ' container nor MyBase.PreInit is reached.
-            If oReadyState.ReadyState <> ReadyState.enuReadyState.ReadyWithoutError Then Return oReadyState
+            If oReadyState.ReadyState <> ReadyState.enuReadyState.Ok Then Return oReadyState
             ' This container is what Init loads the page into and Test reads from, so it must
             ' exist before either runs.
             My.Component.ApplicationManager.InitHtmlContainer(Resources.Title)
@@ -190,7 +190,7 @@ Friend Class AU4x888010
         TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Ok")
         ' The ready state is built here instead of coming from MyBase.Test, so a completed read
         ' always reports ReadyWithoutError.
-        Return New ReadyState(ReadyState.enuReadyState.ReadyWithoutError)
+        Return New ReadyState(ReadyState.enuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As ReadyState

@@ -56,7 +56,7 @@ Class AU4x888013
             ReadyState = My.Component.PreInit.IsHtmlFileExist(objCommon.CombineUrl(Me.Paths.BaseAnimatedAusUri, Me.Resources.GetStringValue("Var_AnimComp_Reference"), Me.Resources.GetStringValue("HtmlContainer_FileName")), Me.Resources)
             ' A missing page returns its non-ready state at once. No window is created and the
             ' base PreInit is not called.
-            If ReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return ReadyState
             End If
 
@@ -179,7 +179,7 @@ Class AU4x888013
 
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
         ' Ready is returned directly rather than the base Test result.
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState

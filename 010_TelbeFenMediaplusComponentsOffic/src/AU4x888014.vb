@@ -56,7 +56,7 @@ Class AU4x888014
             ReadyState = My.Component.PreInit.IsHtmlFileExist(objCommon.CombineUrl(Me.Paths.BaseAnimatedAusUri, Me.Resources.GetStringValue("Var_AnimComp_Reference"), Me.Resources.GetStringValue("HtmlContainer_FileName")), Me.Resources)
             ' When the page is missing, its non-ready state is returned before any window is
             ' opened and without the base PreInit.
-            If ReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return ReadyState
             End If
 
@@ -177,7 +177,7 @@ Class AU4x888014
 
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
         ' Returns Ready itself instead of the base Test result.
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState

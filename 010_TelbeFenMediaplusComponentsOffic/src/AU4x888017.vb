@@ -104,7 +104,7 @@ Friend Class AU4x888017
 
             ' The container is created only once the file is known to exist, and Init relies
             ' on this container.
-            If ctrlIniComp01.ReadyState = enuReadyState.OK Then
+            If ctrlIniComp01.ReadyState = enuReadyState.Ok Then
                 ' on l'initialise ici pour avoir une reference vers le DOM du fichier
                 My.Component.ApplicationManager.InitHtmlContainer(Me.Resources.Title)
             Else
@@ -300,7 +300,7 @@ Friend Class AU4x888017
 
         ' The phase reports OK whatever the score. A wrong answer shows only in Score and
         ' Message, and the base Test is not called.
-        Return New ReadyState(enuReadyState.OK)
+        Return New ReadyState(enuReadyState.Ok)
 
     End Function
 

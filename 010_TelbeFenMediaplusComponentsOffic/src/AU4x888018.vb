@@ -102,7 +102,7 @@ Friend Class AU4x888018
                                                                                                      Resources)
 
             ' The container is built only after the file is found. Init uses this container.
-            If ctrlIniComp01.ReadyState = enuReadyState.OK Then
+            If ctrlIniComp01.ReadyState = enuReadyState.Ok Then
                 ' on l'initialise ici pour avoir une reference vers le DOM du fichier
                 My.Component.ApplicationManager.InitHtmlContainer(Me.Resources.Title)
             Else
@@ -295,7 +295,7 @@ Friend Class AU4x888018
 
         ' OK is returned for both scores, so the learner's result lives only in Score and
         ' Message. The base Test is not called here.
-        Return New ReadyState(enuReadyState.OK)
+        Return New ReadyState(enuReadyState.Ok)
 
     End Function
 

@@ -75,7 +75,7 @@ Friend Class AU4x899001
             ' PreInit stops here and hands back the state whenever the animation page is not
             ' found, so the HTML container is created only when the page exists.
             loReadyState = My.Component.PreInit.IsHtmlFileExist(loCommon.CombineUrl(Me.Paths.BaseAnimatedAusUri, Me.Resources.GetStringValue("Var_MES_Reference"), Me.Resources.GetStringValue("HtmlContainer_FileName_MES")), Me.Resources)
-            If loReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Complete Then
+            If loReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return loReadyState
             Else
                 ' Init later sets the content path on this container, so Init depends on PreInit
@@ -259,7 +259,7 @@ Friend Class AU4x899001
         'Tracer la fin de la Sub
         TelbeFen.Mediaplus.Components.Office.V2016.Excel.AssignedUnits.Tools.TraceHelp.FinTrace(MyBase.GetType.ToString(), "Test", "Ok")
         ' Complete is returned whatever the score, because pass or fail travels in result.
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Complete)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As AssignedUnit.ReadyState

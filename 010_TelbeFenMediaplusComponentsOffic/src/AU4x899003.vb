@@ -266,7 +266,7 @@ Friend Class AU4x899003
                 msgFailed.Buttons = MessageBoxButtons.OK
                 msgFailed.Icon = MessageBoxIcon.Warning
                 AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete", "ShowDialogAndWaitForManualAction")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.WaitingManualAction, msgFailed)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction, msgFailed)
             End Try
             ' The HTML container is closed only once the cleanup has succeeded. On the
             ' manual-action path it stays open.

@@ -78,7 +78,7 @@ Friend Class AU4x899004
             ' InitHtmlContainer runs, so no container is opened for a step that cannot be
             ' shown.
             Dim _Result As ReadyState = My.Component.PreInit.IsHtmlFileExist(strAnimatedAuDirectory, Me.Resources)
-            If _Result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If _Result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return _Result
             End If
 
@@ -282,7 +282,7 @@ Friend Class AU4x899004
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
         ' A score of 0 still ends in Ready. A failed exercise is reported through result, not
         ' as an error state.
-        Return New ReadyState(ReadyState.EnuReadyState.Ready)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
     End Function
 

@@ -57,7 +57,7 @@ Friend Class AU4x899005
 	''' Phase de pré-initialisation. 
 	''' </summary>
 	Public Overrides Function PreInit() As AssignedUnit.ReadyState
-		Dim l_oCommon As New Common
+		Dim l_oCommon As New Tools.Common
 		Dim l_epsReturnValue As AssignedUnit.ReadyState
 		TraceHelp.DebutTrace(Me.GetType.ToString, "PreInit")
 
@@ -95,25 +95,25 @@ Friend Class AU4x899005
 	''' Effectue les copies et extraction nécessaires
 	''' </summary>
 	Public Overrides Function Init() As AssignedUnit.ReadyState
-		Dim l_oFolders As Component.FolderInfos
-		Dim l_oFiles As Component.FileInfos
-		Dim l_oCommon As New Common
+		Dim l_oFolders As Client.Plugin.Base.Component.FolderInfos
+		Dim l_oFiles As Client.Plugin.Base.Component.FileInfos
+		Dim l_oCommon As New Tools.Common
 		TraceHelp.DebutTrace(Me.GetType.ToString, "Init")
 
 		Try
 			' Copies / Extraction de fichiers
-			l_oFolders = New Component.FolderInfos
+			l_oFolders = New Client.Plugin.Base.Component.FolderInfos
 			l_oFolders.SourceFolder = System.IO.Path.Combine(Paths.SourceFilePath, "Anims")
 			l_oFolders.DestinationFolder = System.IO.Path.Combine(Paths(Resources), Resources.GetStringValue("Var_MES_Reference"))
 
 			' Only one file is listed, so the copy moves just File_SourceName_1 under the
 			' Var_MES_Reference folder.
-			l_oFiles = New Component.FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
+			l_oFiles = New Client.Plugin.Base.Component.FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
 			l_oFolders.FileInfosList.Add(l_oFiles)
-			Component.FileSystem.FileCopy(l_oFolders)
+			Client.Plugin.Base.Component.FileSystem.FileCopy(l_oFolders)
 
 			' EXTRACTION
-			Component.FileSystem.ExtractFile(System.IO.Path.Combine(l_oFolders.SourceFolder, Resources.GetStringValue("File_SourceName_1")), l_oFolders.DestinationFolder, True)
+			Client.Plugin.Base.Component.FileSystem.ExtractFile(System.IO.Path.Combine(l_oFolders.SourceFolder, Resources.GetStringValue("File_SourceName_1")), l_oFolders.DestinationFolder, True)
 
 			' Définir l'url vers l'animation dans le container à l'aide du composant common
 			My.Component.ApplicationManager.HtmlContainer.SetContentPath(l_oCommon.CombineUrl(Paths.BaseAnimatedAusUri, New String() {Resources.GetStringValue("Var_MES_Reference"), Resources.GetBaseStringValue("HtmlContainer_FileName_MES")}))
@@ -243,7 +243,7 @@ Friend Class AU4x899005
 				My.Component.TestComplete.CloseExplorerWindow(Resources)
 
 				' Suppression des fichiers
-				Component.FileSystem.EmptyTheFolder(Paths(Resources))
+				Client.Plugin.Base.Component.FileSystem.EmptyTheFolder(Paths(Resources))
 			Catch l_Ex As Exception
 				l_MbContent.Message = Resources.GetStringValue("General_Message_AP")
 				l_MbContent.Title = Resources.GetStringValue("MessageBox_Title_Warning")
@@ -254,7 +254,7 @@ Friend Class AU4x899005
 				' WindowsApplicationException, is not thrown: the learner gets a warning and
 				' must act by hand, and the HTML container is left open because the close
 				' below is skipped.
-				l_Result = New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.DialogAndWaitForManualAction, l_MbContent)
+				l_Result = New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction, l_MbContent)
 				Return l_Result
 			End Try
 

@@ -70,7 +70,7 @@ Friend Class AU4x899006
       Dim ReadyReturnState = My.Component.PreInit.IsHtmlFileExist(objCommon.CombineUrl(Paths.BaseAnimatedAusUri, Resources.GetStringValue("Var_MES_Reference"), Resources.GetStringValue("HtmlContainer_FileName_MES")), Resources)
 
       ' If it is not, then we return the ReadyReturnState variable
-      If ReadyReturnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then Return ReadyReturnState
+      If ReadyReturnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return ReadyReturnState
 
       ' Initialize the html file
       ApplicationManager.InitHtmlContainer(Resources.Title)
@@ -109,8 +109,8 @@ Friend Class AU4x899006
       ' Define FoldersInfosList for copy and extract the html file
       objFoldersInfosList = New FolderInfos
       objFoldersInfosList.SourceFolder = Path.Combine(Paths.SourceFilePath, "Anims")
-      ' The destination lies under Paths.Item(Resources), the folder that TestComplete empties.
-      objFoldersInfosList.DestinationFolder = Path.Combine(Paths.Item(Resources), Resources.GetStringValue("Var_MES_Reference"))
+      ' The destination lies under Paths.WorkingFolder(Resources), the folder that TestComplete empties.
+      objFoldersInfosList.DestinationFolder = Path.Combine(Paths.WorkingFolder(Resources), Resources.GetStringValue("Var_MES_Reference"))
       objFileInfos = New FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
       objFoldersInfosList.FileInfosList.Add(objFileInfos)
 
@@ -241,7 +241,7 @@ Friend Class AU4x899006
     End Try
     TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
     ' Test returns Ready itself instead of deferring to the base class.
-    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
   End Function
 
   ''' <summary>
@@ -258,14 +258,14 @@ Friend Class AU4x899006
         My.Component.TestComplete.CloseExplorerWindow(Resources)
 
         ' Delete all the files of the test folder
-        FileSystem.EmptyTheFolder(Paths.Item(Resources))
+        FileSystem.EmptyTheFolder(Paths.WorkingFolder(Resources))
       Catch objEx As Exception
         msg.Message = Resources.GetStringValue("General_Message_AP")
         msg.Title = Resources.GetStringValue("MessageBox_Title_Warning")
         msg.Buttons = MessageBoxButtons.OK
         msg.Icon = MessageBoxIcon.Exclamation
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete", "ShowDialogAndWaitForManualAction")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.WaitingManualAction, msg)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction, msg)
       End Try
 
       ' Close the html container

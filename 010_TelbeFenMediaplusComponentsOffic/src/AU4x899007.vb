@@ -66,11 +66,11 @@ Friend Class AU4x899007
 
 
 #Region " Phases "
-	Public Overrides Function PreInit() As AssignedUnit.ReadyState
+	Public Overrides Function PreInit() As ReadyState
 
 		' Variables
 		Dim ioComm As New Tools.Common
-		Dim enuResult As AssignedUnit.ReadyState
+		Dim enuResult As ReadyState
 
 		' Début de trace
 		TraceHelp.DebutTrace(Me.GetType.ToString, "PreInit")
@@ -81,13 +81,13 @@ Friend Class AU4x899007
 
                ' Any state other than AutoAdvance is handed back unchanged. The HTML container is
                ' then not set up and the base PreInit is not called.
-               If enuResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.AutoAdvance Then
+               If enuResult.ReadyState <> ReadyState.EnuReadyState.Ok Then
                    Return enuResult
                End If
                ' Initialisation du container Html
                My.Component.ApplicationManager.InitHtmlContainer(Resources.Title)
 
-           Catch ex As Exceptions.WindowsApplicationException
+           Catch ex As Common.Exceptions.WindowsApplicationException
                ' A WindowsApplicationException is already numbered, so it is rethrown as is
                ' rather than wrapped again. Only the end trace is written here.
                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
@@ -116,11 +116,11 @@ Friend Class AU4x899007
 
 	End Function
 
-	Public Overrides Function Init() As AssignedUnit.ReadyState
+	Public Overrides Function Init() As ReadyState
 
 		' Variables
-		Dim ioInit As Component.FolderInfos
-		Dim ioFileInfo As Component.FileInfos
+		Dim ioInit As Client.Plugin.Base.Component.FolderInfos
+		Dim ioFileInfo As Client.Plugin.Base.Component.FileInfos
 		Dim ioComm As New Tools.Common
 
 
@@ -129,27 +129,27 @@ Friend Class AU4x899007
 
 		Try
 
-			ioInit = New Component.FolderInfos
+			ioInit = New Client.Plugin.Base.Component.FolderInfos
 			' Files come from the "Anims" folder under the source path. They go to a folder
 			' named after Var_MES_Reference under Paths(Resources), which TestComplete empties
 			' later.
 			ioInit.SourceFolder = System.IO.Path.Combine(Paths.SourceFilePath, "Anims")
                ioInit.DestinationFolder = System.IO.Path.Combine(Paths(Resources), Resources.GetStringValue("Var_MES_Reference"))
 
-               ioFileInfo = New Component.FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
+               ioFileInfo = New Client.Plugin.Base.Component.FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
                ioInit.FileInfosList.Add(ioFileInfo)
 
                ' The copy runs first. Only one file is listed, so only File_SourceName_1 is
                ' copied.
-               Component.FileSystem.FileCopy(ioInit)
+               Client.Plugin.Base.Component.FileSystem.FileCopy(ioInit)
                ' The archive is read from the source folder, not from the copy, and unpacked into
                ' the destination folder.
-               Component.FileSystem.ExtractFile(System.IO.Path.Combine(ioInit.SourceFolder, Resources.GetStringValue("File_SourceName_1")), ioInit.DestinationFolder, True)
+               Client.Plugin.Base.Component.FileSystem.ExtractFile(System.IO.Path.Combine(ioInit.SourceFolder, Resources.GetStringValue("File_SourceName_1")), ioInit.DestinationFolder, True)
 
                ' Chemin du container Html 
                My.Component.ApplicationManager.HtmlContainer.SetContentPath(ioComm.CombineUrl(Paths.BaseAnimatedAusUri, Resources.GetStringValue("Var_MES_Reference"), Resources.GetBaseStringValue("HtmlContainer_FileName_MES")))
 
-		Catch ex As Exceptions.WindowsApplicationException
+		Catch ex As Common.Exceptions.WindowsApplicationException
 			TraceHelp.FinTrace(Me.GetType.ToString, "Init")
 			Throw
 		Catch exp As Exception
@@ -179,7 +179,7 @@ Friend Class AU4x899007
 	''' <summary>
 	''' This phase adds no work of its own; it traces and returns the base result.
 	''' </summary>
-	Public Overrides Function InitComplete() As AssignedUnit.ReadyState
+	Public Overrides Function InitComplete() As ReadyState
 
 		' Début de trace
 		TraceHelp.DebutTrace(Me.GetType.ToString, "InitComplete")
@@ -187,7 +187,7 @@ Friend Class AU4x899007
 		Try
 
 
-		Catch ex As Exceptions.WindowsApplicationException
+		Catch ex As Common.Exceptions.WindowsApplicationException
 			TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
 			Throw
 		Catch exp As Exception
@@ -212,14 +212,14 @@ Friend Class AU4x899007
 	''' <summary>
 	''' This phase adds no work of its own; it traces and returns the base result.
 	''' </summary>
-	Public Overrides Function PreTest() As AssignedUnit.ReadyState
+	Public Overrides Function PreTest() As ReadyState
 
 		' Début de trace
 		TraceHelp.DebutTrace(Me.GetType.ToString, "PreTest")
 
 		Try
 
-		Catch ex As Exceptions.WindowsApplicationException
+		Catch ex As Common.Exceptions.WindowsApplicationException
 			TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 			Throw
 		Catch exp As Exception
@@ -241,13 +241,13 @@ Friend Class AU4x899007
 
 	End Function
 
-	Public Overrides Function Test(ByRef result As Interfaces.AssignedUnit.Result) As AssignedUnit.ReadyState
+	Public Overrides Function Test(ByRef result As Client.Plugin.Interfaces.AssignedUnit.Result) As ReadyState
 		' Début de trace
 		TraceHelp.DebutTrace(Me.GetType.ToString, "Test")
 
 		Try
 			' Résultat de la classe
-			result = New Interfaces.AssignedUnit.Result
+			result = New Client.Plugin.Interfaces.AssignedUnit.Result
                ' Scoring is all or nothing: 100 if the page's "Bravo" variable converts to True,
                ' otherwise 0. CBool of Nothing gives False. A value that cannot convert throws
                ' and is reported as a Test error.
@@ -276,7 +276,7 @@ Friend Class AU4x899007
                    End If
                End If
 
-           Catch ex As Exceptions.WindowsApplicationException
+           Catch ex As Common.Exceptions.WindowsApplicationException
                TraceHelp.FinTrace(Me.GetType.ToString, "Test")
                Throw
            Catch exp As Exception
@@ -294,13 +294,13 @@ Friend Class AU4x899007
 		TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
 
 		' Retour de la méthode pour lui faire prendre en compte le délai running
-		Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.AutoAdvance)
+		Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
 	End Function
 
-	Public Overrides Function TestComplete() As AssignedUnit.ReadyState
+	Public Overrides Function TestComplete() As ReadyState
            ' Filled in only when cleanup fails.
-           Dim ioMbc As New V1.Forms.MessageBoxContent
+           Dim ioMbc As New Client.Plugin.Base.V1.Forms.MessageBoxContent
 
 		' Début de trace
 		TraceHelp.DebutTrace(Me.GetType.ToString, "TestComplete")
@@ -314,7 +314,7 @@ Friend Class AU4x899007
                    My.Component.TestComplete.CloseExplorerWindow(Resources)
 
                    'Supprime le répertoire utilisé par la page html.
-                   Component.FileSystem.EmptyTheFolder(Paths(Resources))
+                   Client.Plugin.Base.Component.FileSystem.EmptyTheFolder(Paths(Resources))
 
                Catch exfs As Exception
                    ioMbc.Message = Resources.GetStringValue("General_Message_AP")
@@ -323,12 +323,12 @@ Friend Class AU4x899007
                    ioMbc.Icon = Windows.Forms.MessageBoxIcon.Warning
                    'Fin de trace
                    TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete", "ShowDialogAndWaitForManualAction")
-                   Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction, ioMbc)
+                   Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction, ioMbc)
                End Try
 
                ' Fermeture du container
                My.Component.ApplicationManager.CloseHtmlContainer()
-           Catch ex As Exceptions.WindowsApplicationException
+           Catch ex As Common.Exceptions.WindowsApplicationException
 			TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
 			Throw
 		Catch exp As Exception

@@ -82,7 +82,7 @@ Friend Class AU4x899009
 
             ' When the page is not Ready, its state is returned as is, so InitHtmlContainer and
             ' the base PreInit do not run; the Finally block still runs.
-            If iodHtmlState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If iodHtmlState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Return iodHtmlState
 
@@ -343,7 +343,7 @@ Friend Class AU4x899009
         TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
 
         ' Returns Ready directly rather than the base Test result.
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As AssignedUnit.ReadyState
@@ -378,7 +378,7 @@ Friend Class AU4x899009
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete", "ShowDialogAndWaitForManualAction")
 
                 ' Manual uninstall
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.WaitingForManualAction, iomMessageBoxContent)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction, iomMessageBoxContent)
 
             End Try
 

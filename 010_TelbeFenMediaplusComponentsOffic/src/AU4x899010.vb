@@ -233,7 +233,7 @@ Friend Class AU4x899010
                 lMessageBoxContent.Buttons = System.Windows.Forms.MessageBoxButtons.OK
                 lMessageBoxContent.Icon = System.Windows.Forms.MessageBoxIcon.Exclamation
                 FinTrace(Me.GetType.ToString, "TestComplete", "ShowDialogAndWaitForManualAction")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.WaitForManualAction, _
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction, _
                                                    lMessageBoxContent)
             End Try
             ' Reached only after the explorer window is closed and the working folder is

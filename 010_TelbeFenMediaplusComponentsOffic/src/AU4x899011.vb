@@ -55,7 +55,7 @@ Friend Class AU4x899011
 
             ' Any result other than Success goes back to the caller as it is. The HTML container
             ' is then not initialised and MyBase.PreInit is not called.
-            If oReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If oReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return oReadyState
             End If
 
@@ -222,7 +222,7 @@ Friend Class AU4x899011
         ' Test always returns Success once scoring finishes. A score of 0 is reported through
         ' result, not through the ready state.
         Tools.TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Ok")
-        Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success)
+        Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState

@@ -83,7 +83,7 @@ Friend Class AU4x899012
 
             ' Return early when the page is not ready, so the HTML container is never initialised
             ' for a missing page.
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then Return state
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return state
 
             My.Component.ApplicationManager.InitHtmlContainer(Resources.Title)
 
@@ -225,7 +225,7 @@ Friend Class AU4x899012
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
         ' Test returns IsReady itself and does not call MyBase.Test.
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.IsReady)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As AssignedUnit.ReadyState

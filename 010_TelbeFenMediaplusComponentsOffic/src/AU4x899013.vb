@@ -103,7 +103,7 @@ Friend Class AU4x899013 : Inherits AssignedUnitModel
             toFolderInfos.SourceFolder = IO.Path.Combine(Paths.SourceFilePath, "Anims")
             ' The destination is a subfolder of the unit folder. TestComplete empties that
             ' whole unit folder, which removes everything copied or extracted here.
-            toFolderInfos.DestinationFolder = IO.Path.Combine(Paths.Item(Resources), Resources.GetStringValue("Var_MES_Reference"))
+            toFolderInfos.DestinationFolder = IO.Path.Combine(Paths.WorkingFolder(Resources), Resources.GetStringValue("Var_MES_Reference"))
             toFileInfos = New Plugin.Base.Component.FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
             toFolderInfos.FileInfosList.Add(toFileInfos)
             Plugin.Base.Component.FileSystem.FileCopy(toFolderInfos)
@@ -235,7 +235,7 @@ Friend Class AU4x899013 : Inherits AssignedUnitModel
                 'fenêtre pouvant être lancée depuis l'animation
                 My.Component.TestComplete.CloseExplorerWindow(Resources)
                 'réinitialiser le repertoire de l'AU
-                Plugin.Base.Component.FileSystem.EmptyTheFolder(Paths.Item(Resources))
+                Plugin.Base.Component.FileSystem.EmptyTheFolder(Paths.WorkingFolder(Resources))
             Catch Exp As Exception
                 emComponentStyle.Message = Resources.GetStringValue("General_Message_AP")
                 emComponentStyle.Title = Resources.GetStringValue("MessageBox_Title_Warning")

@@ -123,7 +123,7 @@ Friend Class AU4x899014
         Try
             cpcList = New FolderInfos
             cpcList.SourceFolder = System.IO.Path.Combine(Me.Paths.SourceFilePath, "Anims")
-            cpcList.DestinationFolder = System.IO.Path.Combine(Me.Paths.Item(Me.Resources), Me.Resources.GetStringValue("Var_MES_Reference"))
+            cpcList.DestinationFolder = System.IO.Path.Combine(Me.Paths.WorkingFolder(Me.Resources), Me.Resources.GetStringValue("Var_MES_Reference"))
 
             cpcFileInfos = New FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
 
@@ -306,7 +306,7 @@ Friend Class AU4x899014
             ' failure in CloseHtmlContainer still goes to the outer handlers below.
             Try
                 My.Component.TestComplete.CloseExplorerWindow(Me.Resources)
-                FileSystem.EmptyTheFolder(Me.Paths.Item(Me.Resources))
+                FileSystem.EmptyTheFolder(Me.Paths.WorkingFolder(Me.Resources))
             Catch objExcept As Exception
                 objMessageBoxContent.Message = Me.Resources.GetStringValue("General_Message_AP")
                 objMessageBoxContent.Title = Me.Resources.GetStringValue("MessageBox_Title_Warning")

@@ -270,7 +270,7 @@ Friend Class AU4x899015
             ' throws, the folder is not emptied.
             Try
                 My.Component.TestComplete.CloseExplorerWindow(Me.Resources)
-                TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileSystem.EmptyTheFolder(Me.Paths.Item(Me.Resources))
+                TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileSystem.EmptyTheFolder(Me.Paths.WorkingFolder(Me.Resources))
             Catch ex As Exception
                 CurrentMessageBoxContent.Message = Me.Resources.GetStringValue("General_Message_AP")
                 CurrentMessageBoxContent.Title = Me.Resources.GetStringValue("MessageBox_Title_Warning")

@@ -66,7 +66,7 @@ Friend Class AU4x899016
             '''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
             'If you want to add more preInit controles, do not forget to check the result!!!
             '''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
-            If roResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Completed Then Return roResult
+            If roResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return roResult
             ' The HTML container is created only after the asset check has passed; when the
             ' page is missing, the non-Completed ready state is returned before this line.
             My.Component.ApplicationManager.InitHtmlContainer(Me.Resources.Title)
@@ -109,7 +109,7 @@ Friend Class AU4x899016
             pioFolderInfo.SourceFolder = Path.Combine(Paths.SourceFilePath, "Anims")
             ' This destination folder sits under ReferenceFilePath, which TestComplete empties
             ' as a whole.
-            pioFolderInfo.DestinationFolder = Path.Combine(Paths.ReferenceFilePath(Resources), Resources.GetStringValue("Var_MES_Reference"))
+            pioFolderInfo.DestinationFolder = Path.Combine(Paths.WorkingFolder(Resources), Resources.GetStringValue("Var_MES_Reference"))
 
             pioFileInfo = New Client.Plugin.Base.Component.FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
             pioFolderInfo.FileInfosList.Add(pioFileInfo)
@@ -286,7 +286,7 @@ Friend Class AU4x899016
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
         ' Test reports Completed directly instead of calling the base Test; the outcome is
         ' carried by result.
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Completed)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As Client.Plugin.Base.AssignedUnit.ReadyState
@@ -305,7 +305,7 @@ Friend Class AU4x899016
                 ' ReferenceFilePath(Resources) is the parent of the folder Init copies and
                 ' extracts into, so this clears the animation files together with anything
                 ' else left there.
-                Client.Plugin.Base.Component.FileSystem.EmptyTheFolder(Paths.ReferenceFilePath(Resources)) 'Document Propre
+                Client.Plugin.Base.Component.FileSystem.EmptyTheFolder(Paths.WorkingFolder(Resources)) 'Document Propre
             Catch ex As Exception
                 roMessageBoxContent.Message = Resources.GetStringValue("General_Message_AP")
                 roMessageBoxContent.Title = Resources.GetStringValue("MessageBox_Title_Warning")

@@ -63,7 +63,7 @@ Friend Class AU4x899018
             ' and the base PreInit is not reached.
             lRet = My.Component.PreInit.IsHtmlFileExist(par_Common.CombineUrl(Paths.BaseAnimatedAusUri, Resources.GetStringValue("Var_MES_Reference"), Resources.GetStringValue("HtmlContainer_FileName_MES")), Resources)
 
-            If (lRet.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.constSuccess) Then
+            If (lRet.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 ' ' retourner lret
                 Return lRet
             End If
@@ -265,7 +265,7 @@ Friend Class AU4x899018
         TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
         ' The ready state is always success once the answers are read. A wrong answer shows
         ' only in result.Score and result.Message.
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.constSuccess)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As AssignedUnit.ReadyState
@@ -295,7 +295,7 @@ Friend Class AU4x899018
                 messageBoxContent.Icon = System.Windows.Forms.MessageBoxIcon.Exclamation
                 ' ' Finir le debu de Trace  
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete", "ShowDialogAndWaitForManualAction")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.constShowDialogAndWaitForManualAction, messageBoxContent)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction, messageBoxContent)
             End Try
 
             ' The container is closed only after the window is closed and the folder is

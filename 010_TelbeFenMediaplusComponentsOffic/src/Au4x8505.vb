@@ -384,13 +384,13 @@ Friend Class AU4x8505
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_F")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_F")
-                Return (New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready))
+                Return (New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok))
             Else
                 If HasCustomView(excelWorkbook) = False Then
                     result.Score = 0
                     result.Message = Resources.GetStringValue("Html_Response_SRF")
                     TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                    Return (New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready))
+                    Return (New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok))
                 End If
             End If
 
@@ -411,7 +411,7 @@ Friend Class AU4x8505
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return (New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready))
+                Return (New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok))
             End If
 
             Dim boolLines As Boolean = True
@@ -428,21 +428,21 @@ Friend Class AU4x8505
                     result.Score = 0
                     result.Message = Resources.GetStringValue("Html_Response_C")
                     TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                    Return (New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready))
+                    Return (New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok))
                 End If
             Next
             If CType(excelSheet, Worksheet).PageSetup.Orientation <> XlPageOrientation.xlPortrait Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_D")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
-                Return (New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready))
+                Return (New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok))
             End If
 
             If CType(excelSheet, Worksheet).PageSetup.CenterHorizontally <> True Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_E")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_E")
-                Return (New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready))
+                Return (New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok))
             End If
 
             ' This is reached only if every check above has passed.
@@ -479,7 +479,7 @@ Friend Class AU4x8505
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
 
-        Return (New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready))
+        Return (New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok))
     End Function
 #End Region
 

@@ -84,7 +84,7 @@ Friend Class AU4x899019
 
             ' A failed page check is returned as is. Container setup and the base PreInit are
             ' then skipped.
-            If ortsState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If ortsState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return ortsState
             End If
 
@@ -122,7 +122,7 @@ Friend Class AU4x899019
             ' Files are taken from the Anims subfolder of the source path. They are copied
             ' into a subfolder named by Var_MES_Reference.
             oFolderInfos.SourceFolder = IO.Path.Combine(Me.Paths.SourceFilePath, "Anims")
-            oFolderInfos.DestinationFolder = IO.Path.Combine(Me.Paths.DestinationFolders(Me.Resources), Me.Resources.GetStringValue("Var_MES_Reference")) 'Répertoire de destination
+            oFolderInfos.DestinationFolder = IO.Path.Combine(Me.Paths.WorkingFolder(Me.Resources), Me.Resources.GetStringValue("Var_MES_Reference")) 'Répertoire de destination
 
             'Ajoute les fichiers à copier et à extraire
             oFilesInfos = New Base.Component.FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
@@ -260,7 +260,7 @@ Friend Class AU4x899019
 
         ' Test returns Success whenever no exception occurs. Pass or fail is carried by
         ' result.Score, not by this state.
-        Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Success)
+        Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As Base.AssignedUnit.ReadyState
@@ -275,7 +275,7 @@ Friend Class AU4x899019
             Try
                 My.Component.TestComplete.CloseExplorerWindow(Me.Resources)
                 'Nettoyage du dossier Au
-                Base.Component.FileSystem.EmptyTheFolder(Me.Paths.DestinationFolders(Me.Resources))
+                Base.Component.FileSystem.EmptyTheFolder(Me.Paths.WorkingFolder(Me.Resources))
 
             Catch ex As Exception
                 oMsgbxcon.Message = Me.Resources.GetStringValue("General_Message_AP")

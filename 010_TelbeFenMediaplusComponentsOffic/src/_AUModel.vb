@@ -1,6 +1,6 @@
 Imports TelbeFen.Common
 Imports TelbeFen.Mediaplus.Components.Office.V2016.Excel.AssignedUnits.Tools
-Imports TelbeFen.Mediaplus.Components.Office.V2016.Excel.My.Component
+Imports TelbeFen.Mediaplus.Components.Office.V2016.Excel.AssignedUnits.My.Component
 
 ''' <summary>
 ''' Assigned unit for one spreadsheet exercise. Each override returns the first non-successful
@@ -50,7 +50,7 @@ Friend Class _AUModel
             ' The application check comes first. On failure nothing is copied and no user
             ' parameters are saved.
             state = My.Component.PreInit.IsValidApplication(Me.Resources)
-            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Successfull Then
+            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return state
             End If
@@ -108,13 +108,13 @@ Friend Class _AUModel
             Dim openedWorkbook As Microsoft.Office.Interop.Excel.Workbook
             ' Opens the copy by full path, not the source file, so the learner's changes go to the
             ' working copy.
-            openedWorkbook = ApplicationManager.Application.Workbooks.Open(System.IO.Path.GetFullPath(System.IO.Path.Combine(infosFolder.DestinationFolder, Me.Resources.GetStringValue("File_DestinationName_1"))))
+            openedWorkbook = My.Component.ApplicationManager.Application.Workbooks.Open(System.IO.Path.GetFullPath(System.IO.Path.Combine(infosFolder.DestinationFolder, Me.Resources.GetStringValue("File_DestinationName_1"))))
 
             CType(openedWorkbook, Microsoft.Office.Interop.Excel._Workbook).Activate()
             If Not (openedWorkbook Is Nothing) Then
                 ' Maximises whichever window is active, which after Activate is the workbook just
                 ' opened.
-                ApplicationManager.Application.ActiveWindow.WindowState = Microsoft.Office.Interop.Excel.XlWindowState.xlMaximized
+                My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Microsoft.Office.Interop.Excel.XlWindowState.xlMaximized
             End If
 
         Catch ex As Exceptions.WindowsApplicationException
@@ -140,8 +140,8 @@ Friend Class _AUModel
             ' With no workbook open, ActiveWorkbook is Nothing, so the count guard avoids a null
             ' reference. It saves the active workbook, which need not be the exercise copy if the
             ' learner switched windows.
-            If ApplicationManager.Application.Workbooks.Count > 0 Then
-                ApplicationManager.Application.ActiveWorkbook.Save()
+            If My.Component.ApplicationManager.Application.Workbooks.Count > 0 Then
+                My.Component.ApplicationManager.Application.ActiveWorkbook.Save()
             End If
         Catch ex As Exceptions.WindowsApplicationException
             TraceHelp.FinTrace(MyBase.GetType.ToString(), "InitComplete")
@@ -168,16 +168,16 @@ Friend Class _AUModel
             ' Méthodes AVANT tests (Cf common ou autre)
             '------------------------------------------------------------------------------------
             state = My.Component.PreTest.CommonTasks(Resources)
-            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Successfull Then
+            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(MyBase.GetType.ToString(), "PreTest")
                 Return state
             End If
 
             ' Excel is brought forward before the edit-mode check and the workbook lookups.
-            ApplicationManager.Activate()
+            My.Component.ApplicationManager.Activate()
 
             state = My.Component.PreTest.IsInEditMode(Resources)
-            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Successfull Then
+            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(MyBase.GetType.ToString(), "PreTest")
                 Return state
             End If
@@ -186,32 +186,32 @@ Friend Class _AUModel
             ' the same variable, so they must stay after this call. The path must match the file
             ' Init opened.
             state = My.Component.PreTest.GetWorkBook(Resources, pathWorkbook, System.IO.Path.GetFullPath(System.IO.Path.Combine(Paths(Resources), Resources.GetStringValue("File_DestinationName_1"))), Paths)
-            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Successfull Then
+            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(MyBase.GetType.ToString(), "PreTest")
                 Return state
             End If
 
             state = My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
-            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Successfull Then
+            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(MyBase.GetType.ToString(), "PreTest")
                 Return state
             End If
 
             state = My.Component.PreTest.IsWorkBookActive(Resources, pathWorkbook)
-            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Successfull Then
+            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(MyBase.GetType.ToString(), "PreTest")
                 Return state
             End If
 
             ' The literal arguments 0, 1 and "A1" go to the shared checks as they stand.
             state = My.Component.PreTest.IsSheetNumberOK(Resources, pathWorkbook, 0)
-            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Successfull Then
+            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(MyBase.GetType.ToString(), "PreTest")
                 Return state
             End If
 
             state = My.Component.PreTest.IsCommentOK(Resources, pathWorkbook, 1, "A1")
-            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Successfull Then
+            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(MyBase.GetType.ToString(), "PreTest")
                 Return state
             End If
@@ -233,7 +233,7 @@ Friend Class _AUModel
 
     Public Overrides Function Test(ByRef result As Client.Plugin.Interfaces.AssignedUnit.Result) As Client.Plugin.Base.AssignedUnit.ReadyState
         result = New Client.Plugin.Interfaces.AssignedUnit.Result
-        Dim app As Microsoft.Office.Interop.Excel.Workbook = ApplicationManager.Application.ActiveWorkbook
+        Dim app As Microsoft.Office.Interop.Excel.Workbook = My.Component.ApplicationManager.Application.ActiveWorkbook
 
         TraceHelp.DebutTrace(Me.GetType.ToString(), "Test")
 
@@ -257,7 +257,7 @@ Friend Class _AUModel
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Ok")
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Successfull)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As Client.Plugin.Base.AssignedUnit.ReadyState
@@ -268,14 +268,14 @@ Friend Class _AUModel
 
             'Test common Tasks
             state = My.Component.TestComplete.CommonTasks(Resources)
-            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Successfull Then
+            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' When CommonTasks fails with ReadyState 0, leftover working files are closed
                 ' first. If that close succeeds, state now holds its result, and that result is
                 ' returned below instead of the CommonTasks state. The base TestComplete is not
                 ' called on this path.
                 If state.ReadyState = 0 Then
                     state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Successfull Then
+                    If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(MyBase.GetType.ToString(), "TestComplete")
                         Return state
                     End If
@@ -286,7 +286,7 @@ Friend Class _AUModel
 
             ' The same edit-mode check as PreTest runs before any file is closed.
             state = My.Component.PreTest.IsInEditMode(Resources)
-            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Successfull Then
+            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(MyBase.GetType.ToString(), "TestComplete")
                 Return state
             End If
@@ -302,7 +302,7 @@ Friend Class _AUModel
             ' A failure here returns before RestoreUserParameters, so the learner's settings stay
             ' as the exercise left them.
             state = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Successfull Then
+            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(MyBase.GetType.ToString(), "TestComplete")
                 Return state
             End If
@@ -317,7 +317,7 @@ Friend Class _AUModel
 
             ' This sweep runs after the settings are restored. If it fails, its state is returned
             ' but the settings remain restored.
-            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Successfull Then
+            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(MyBase.GetType.ToString(), "TestComplete")
                 Return state
             End If

@@ -23,7 +23,7 @@ Public Class AccessibleDialog
     ''' <summary>
     ''' ressources
     ''' </summary>
-    Private pioResources As ResourceManager
+    Private pioResources As Client.Plugin.Base.V1.ResourceManager
     ''' <summary>
     ''' dialog
     ''' </summary>
@@ -36,7 +36,7 @@ Public Class AccessibleDialog
     Public solverParam As SolverParameters
 #End Region
 
-    Public Sub New(ByVal resources As ResourceManager)
+    Public Sub New(ByVal resources As Client.Plugin.Base.V1.ResourceManager)
         pioResources = resources
     End Sub
 

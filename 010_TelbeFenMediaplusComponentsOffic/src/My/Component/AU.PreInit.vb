@@ -240,7 +240,7 @@ Namespace My.Component
         ''' </summary>
         ''' <returns>A ReadyState</returns>
         ''' <remarks></remarks>
-        Friend Overloads Shared Function IsValidApplication(ByVal resources As ResourceManager) As ReadyState
+        Friend Overloads Shared Function IsValidApplication(ByVal resources As V1.ResourceManager) As ReadyState
             Dim msgBoxContentAu As New MessageBoxContent
             Dim officeReg As Microsoft.Win32.RegistryKey = Nothing
 
@@ -249,7 +249,7 @@ Namespace My.Component
                 ' Two checks, in this order. First, whether the Excel.Application.16 ProgID is
                 ' registered. Then, whether this user's Office 16.0 Excel key exists. Each failure
                 ' has its own message, and both end in ShowDialogAndImmediateExit.
-                If Type.GetTypeFromProgID("Excel.Application.16") Is Nothing Then
+                If ComRegistry.ClassRegistry.GetTypeFromProgID("Excel.Application.16") Is Nothing Then
                     'Message
                     msgBoxContentAu.Message = resources.GetStringValue("General_Message_E")
                     'Titre
@@ -310,7 +310,7 @@ Namespace My.Component
         ''' </summary>
         ''' <returns>A ReadyState</returns>
         ''' <remarks></remarks>
-        Friend Overloads Shared Function IsApplicationStarted(ByVal resources As ResourceManager) As ReadyState
+        Friend Overloads Shared Function IsApplicationStarted(ByVal resources As V1.ResourceManager) As ReadyState
             Dim msgBoxContentAu As New MessageBoxContent
             Dim dialogBox As New DialogBox
 
@@ -359,7 +359,7 @@ Namespace My.Component
         ''' </summary>
         ''' <returns>A ReadyState</returns>
         ''' <remarks></remarks>
-        Friend Overloads Shared Function HasSolver(ByVal resources As ResourceManager) As ReadyState
+        Friend Overloads Shared Function HasSolver(ByVal resources As V1.ResourceManager) As ReadyState
             ' The same General_Message_Q content is used for both failures below: no Solver
             ' (ShowDialogAndExit) and a Solver that fails to load (ShowDialogAndGoToNextAU).
             Dim msgBoxContentAu As MessageBoxContent = Nothing
@@ -463,7 +463,7 @@ Namespace My.Component
         ''' </summary>
         ''' <returns>A ReadyState</returns>
         ''' <remarks></remarks>
-        Friend Overloads Shared Function IsHtmlFileExist(ByVal sPathResource As String, ByVal resources As ResourceManager) As ReadyState
+        Friend Overloads Shared Function IsHtmlFileExist(ByVal sPathResource As String, ByVal resources As V1.ResourceManager) As ReadyState
             Dim msgBoxContentAu As New MessageBoxContent
 
             TraceHelp.DebutTrace("PreInit", "IsHtmlFileExist")

@@ -25,7 +25,7 @@ Namespace My.Component
         ''' </summary>
         ''' <param name="resources">Resources conteneur des resources disponibles au sein du plugin</param>
         ''' <param name="commentCells">Collection de cellules à commenter</param>
-        Friend Shared Sub CreateComment(ByVal resources As ResourceManager, ByVal workbook As Microsoft.Office.Interop.Excel.Workbook,
+        Friend Shared Sub CreateComment(ByVal resources As Client.Plugin.Base.V1.ResourceManager, ByVal workbook As Microsoft.Office.Interop.Excel.Workbook,
                                         ByVal commentCells As List(Of KeyValuePair(Of Integer, String)))
             Dim range As Microsoft.Office.Interop.Excel.Range = Nothing
 
@@ -71,7 +71,7 @@ Namespace My.Component
         ''' </summary>
         ''' <param name="resources">Resources conteneur des resources disponibles au sein du plugin</param>
         ''' <param name="activeCells">Collection de cellules à rendre active</param>
-        Friend Shared Sub ActiveCell(ByVal resources As ResourceManager, ByVal workbook As Microsoft.Office.Interop.Excel.Workbook,
+        Friend Shared Sub ActiveCell(ByVal resources As Client.Plugin.Base.V1.ResourceManager, ByVal workbook As Microsoft.Office.Interop.Excel.Workbook,
                                     ByVal activeCells As List(Of KeyValuePair(Of Integer, String)))
             Dim workSheet As Microsoft.Office.Interop.Excel.Worksheet
 

@@ -112,7 +112,7 @@ Namespace My.Component
             TraceHelp.FinTrace("PreTest", "CommonTasks", "Ok")
 
             ' ReadyState
-            Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.AllTestsSuccessful)
+            Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
         End Select
 
       Catch ex As WindowsApplicationException
@@ -151,14 +151,14 @@ Namespace My.Component
     ''' <param name="WorkbookName"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Friend Shared Function GetWorkBook(ByVal resources As TelbeFen.Mediaplus.Client.Plugin.Base.V1.AssignedUnit.ResourceManager, ByRef workbook As Excel.Workbook, ByVal workBookName As String, ByVal path As TelbeFen.Mediaplus.Components.Office.V2016.Excel.Component.Paths) As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
+    Friend Shared Function GetWorkBook(ByVal resources As TelbeFen.Mediaplus.Client.Plugin.Base.V1.AssignedUnit.ResourceManager, ByRef workbook As Microsoft.Office.Interop.Excel.Workbook, ByVal workBookName As String, ByVal path As TelbeFen.Mediaplus.Components.Office.V2016.Excel.Component.Paths) As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
 
       Dim msgBoxContent As New TelbeFen.Mediaplus.Client.Plugin.Base.V1.Forms.MessageBoxContent
 
       TraceHelp.DebutTrace("PreTest", "GetWorkBook")
 
       Try
-        Dim objApplication As Excel.Application = ApplicationManager.Application
+        Dim objApplication As Microsoft.Office.Interop.Excel.Application = ApplicationManager.Application
 
         ' Search the workbook
         For Each workbook In objApplication.Workbooks
@@ -194,7 +194,7 @@ Namespace My.Component
         TraceHelp.FinTrace("PreTest", "GetWorkBook", "Ok")
 
         ' ReadyState
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.AllTestsSuccessful)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
       Catch ex As WindowsApplicationException
 
         ' Write trace
@@ -225,7 +225,7 @@ Namespace My.Component
     ''' <param name="workbook"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Friend Shared Function IsWorkBookActive(ByVal resources As TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager, ByVal workbook As Excel.Workbook) As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
+    Friend Shared Function IsWorkBookActive(ByVal resources As TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager, ByVal workbook As Microsoft.Office.Interop.Excel.Workbook) As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
 
       Dim msgBoxContent As New TelbeFen.Mediaplus.Client.Plugin.Base.V1.Forms.MessageBoxContent
 
@@ -252,7 +252,7 @@ Namespace My.Component
         TraceHelp.FinTrace("PreTest", "IsWorkBookActive", "OK")
 
         ' ReadyState
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.AllTestsSuccessful)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
       Catch ex As WindowsApplicationException
 
@@ -308,7 +308,7 @@ Namespace My.Component
         TraceHelp.FinTrace("PreTest", "IsWorkBookHide", "Ok")
 
         ' ReadyState
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.AllTestsSuccessful)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
       Catch ex As WindowsApplicationException
 
@@ -341,7 +341,7 @@ Namespace My.Component
     ''' <param name="countSheet"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Friend Shared Function IsSheetNumberOK(ByVal resources As TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager, ByVal workbook As Excel.Workbook, Optional ByVal countSheet As Integer = 0) As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
+    Friend Shared Function IsSheetNumberOK(ByVal resources As TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager, ByVal workbook As Microsoft.Office.Interop.Excel.Workbook, Optional ByVal countSheet As Integer = 0) As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
 
       Dim msgBoxContent As New TelbeFen.Mediaplus.Client.Plugin.Base.V1.Forms.MessageBoxContent
 
@@ -369,7 +369,7 @@ Namespace My.Component
         TraceHelp.FinTrace("PreTest", "IsSheetNumberOK", "Ok")
 
         ' ReadyState
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.AllTestsSuccessful)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
       Catch ex As WindowsApplicationException
 
@@ -402,7 +402,7 @@ Namespace My.Component
     ''' <param name="workbook"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Friend Shared Function IsSheetsNameOK(ByVal resources As TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager, ByVal workbook As Excel.Workbook, ByVal sheetsNames As List(Of String)) As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
+    Friend Shared Function IsSheetsNameOK(ByVal resources As TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager, ByVal workbook As Microsoft.Office.Interop.Excel.Workbook, ByVal sheetsNames As List(Of String)) As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
 
       Dim msgBoxContent As New TelbeFen.Mediaplus.Client.Plugin.Base.V1.Forms.MessageBoxContent
 
@@ -418,7 +418,7 @@ Namespace My.Component
           ' sheet count are never checked. Names match ignoring case. Every sheet must be a
           ' worksheet, otherwise the cast throws and the failure is reported with the
           ' IsSheetsNameOK error number.
-          If Not CType(workbook.Sheets(counter + 1), Excel.Worksheet).Name.ToLower() = sheetsNames.Item(counter).ToLower() Then
+          If Not CType(workbook.Sheets(counter + 1), Microsoft.Office.Interop.Excel.Worksheet).Name.ToLower() = sheetsNames.Item(counter).ToLower() Then
             ' Display a message to inform the user that the workbook contains an unexpected sheet.
             With msgBoxContent
               ' A workbook with a single sheet gets the singular message, and one with several
@@ -443,7 +443,7 @@ Namespace My.Component
         TraceHelp.FinTrace("PreTest", "IsSheetsNameOK", "Ok")
 
         ' ReadyState
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.AllTestsSuccessful)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
       Catch ex As WindowsApplicationException
 
@@ -478,7 +478,7 @@ Namespace My.Component
     ''' <param name="commentCells"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Friend Shared Function IsCommentOK(ByVal resources As TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager, ByVal workbook As Excel.Workbook, ByVal commentCells As List(Of KeyValuePair(Of Integer, String))) As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
+    Friend Shared Function IsCommentOK(ByVal resources As TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager, ByVal workbook As Microsoft.Office.Interop.Excel.Workbook, ByVal commentCells As List(Of KeyValuePair(Of Integer, String))) As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
 
       Dim msgBoxContent As New TelbeFen.Mediaplus.Client.Plugin.Base.V1.Forms.MessageBoxContent
 
@@ -492,7 +492,7 @@ Namespace My.Component
           ' overload below indexes workbook.Sheets. The same number can therefore point to
           ' different sheets in the two overloads. The note text must equal the Comment_General
           ' resource exactly, with case taken into account. An empty list passes.
-          If CType(workbook.Worksheets(getComment.Key), Excel.Worksheet).Range(getComment.Value).NoteText() <> resources.GetStringValue("Comment_General") Then
+          If CType(workbook.Worksheets(getComment.Key), Microsoft.Office.Interop.Excel.Worksheet).Range(getComment.Value).NoteText() <> resources.GetStringValue("Comment_General") Then
 
             ' Message
             msgBoxContent.Message = resources.GetStringValue("General_Message_D") ' Attention tel que défini, ce fichier restreint beaucoup l’utilisation de votre classeur. SWF - PreventDialogBox
@@ -509,7 +509,7 @@ Namespace My.Component
         TraceHelp.FinTrace("PreTest", "IsCommentOK", "Ok")
 
         ' ReadyState
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.AllTestsSuccessful)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
       Catch ex As WindowsApplicationException
 
@@ -544,7 +544,7 @@ Namespace My.Component
     ''' <param name="workbook"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Friend Shared Function IsCommentOK(ByVal resources As TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager, ByVal workbook As Excel.Workbook, ByVal NumSheet As Integer, ByVal RefCell As String) As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
+    Friend Shared Function IsCommentOK(ByVal resources As TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager, ByVal workbook As Microsoft.Office.Interop.Excel.Workbook, ByVal NumSheet As Integer, ByVal RefCell As String) As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
 
       Dim msgBoxContent As New TelbeFen.Mediaplus.Client.Plugin.Base.V1.Forms.MessageBoxContent
 
@@ -555,7 +555,7 @@ Namespace My.Component
       Try
 
         ' Check that the User has added a Comment in these cells
-        If CType(workbook.Sheets(NumSheet), Excel.Worksheet).Range(RefCell).NoteText() <> resources.GetStringValue("Comment_General") Then ' SWF - Translation with filename can be different from comment text
+        If CType(workbook.Sheets(NumSheet), Microsoft.Office.Interop.Excel.Worksheet).Range(RefCell).NoteText() <> resources.GetStringValue("Comment_General") Then ' SWF - Translation with filename can be different from comment text
           ' Message
           msgBoxContent.Message = resources.GetStringValue("General_Message_D") ' Attention tel que défini, ce fichier restreint beaucoup l’utilisation de votre classeur. SWF - PreventDialogBox
           msgBoxContent.Title = resources.GetStringValue("MessageBox_Title_Warning")
@@ -570,7 +570,7 @@ Namespace My.Component
         TraceHelp.FinTrace("PreTest", "IsCommentOK", "Ok")
 
         ' ReadyState
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.AllTestsSuccessful)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
       Catch ex As WindowsApplicationException
 
@@ -635,7 +635,7 @@ Namespace My.Component
         TraceHelp.FinTrace("PreTest", "IsInEditMode", "Ok")
 
         ' ReadyState
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.AllTestsSuccessful)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
       Catch ex As WindowsApplicationException
 
@@ -704,7 +704,7 @@ Namespace My.Component
         TraceHelp.FinTrace("PreTest", "isThemeOK", "Ok")
 
         ' ReadyState
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.AllTestsSuccessful)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
       Catch ex As WindowsApplicationException
 
@@ -764,7 +764,7 @@ Namespace My.Component
         TraceHelp.FinTrace("PreTest", "IsCaptionWindowCorrect", "Ok")
 
         ' ReadyState
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.AllTestsSuccessful)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
       Catch ex As WindowsApplicationException
 
@@ -799,11 +799,11 @@ Namespace My.Component
     ''' <param name="chart"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Friend Shared Function IsChartOK(ByVal resources As TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager, ByVal workbook As Excel.Workbook, ByVal numSheet As Integer, ByRef chart As Excel.Chart) As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
+    Friend Shared Function IsChartOK(ByVal resources As TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager, ByVal workbook As Microsoft.Office.Interop.Excel.Workbook, ByVal numSheet As Integer, ByRef chart As Microsoft.Office.Interop.Excel.Chart) As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
 
       Dim msgBoxContent As New TelbeFen.Mediaplus.Client.Plugin.Base.V1.Forms.MessageBoxContent
 
-      Dim sheet As Excel.Worksheet = Nothing
+      Dim sheet As Microsoft.Office.Interop.Excel.Worksheet = Nothing
 
       TraceHelp.DebutTrace("PreTest", "IsChartOK")
 
@@ -811,10 +811,10 @@ Namespace My.Component
 
         ' The sheet must be a worksheet; a chart sheet at numSheet makes this cast throw, and the
         ' failure is reported with the IsChartOK error number.
-        sheet = CType(workbook.Sheets(numSheet), Excel.Worksheet)
+        sheet = CType(workbook.Sheets(numSheet), Microsoft.Office.Interop.Excel.Worksheet)
 
         ' Check that the sheet contains an affected chart
-        If CType(sheet.ChartObjects(), Excel.ChartObjects).Count <> 1 Then
+        If CType(sheet.ChartObjects(), Microsoft.Office.Interop.Excel.ChartObjects).Count <> 1 Then
 
           msgBoxContent.Message = resources.GetStringValue("General_Message_G")
           msgBoxContent.Title = resources.GetStringValue("MessageBox_Title_Warning")
@@ -829,10 +829,10 @@ Namespace My.Component
         ' chart is ByRef and is set only after exactly one chart object has been found. On the
         ' General_Message_G failure the caller's chart is left unchanged. On the General_Message_J
         ' failure below, it has already been set to the chart that failed the type test.
-        chart = CType(CType(sheet.ChartObjects(), Excel.ChartObjects).Item(1), Excel.ChartObject).Chart
+        chart = CType(CType(sheet.ChartObjects(), Microsoft.Office.Interop.Excel.ChartObjects).Item(1), Microsoft.Office.Interop.Excel.ChartObject).Chart
 
         ' Check that it's an histogram
-        If chart.ChartType <> Excel.XlChartType.xlColumnClustered Then
+        If chart.ChartType <> Microsoft.Office.Interop.Excel.XlChartType.xlColumnClustered Then
           msgBoxContent.Message = resources.GetStringValue("General_Message_J")
           msgBoxContent.Title = resources.GetStringValue("MessageBox_Title_Warning")
           msgBoxContent.Buttons = MessageBoxButtons.OK
@@ -846,7 +846,7 @@ Namespace My.Component
         TraceHelp.FinTrace("PreTest", "IsChartOK", "Ok")
 
         ' ReadyState
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.AllTestsSuccessful)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
       Catch ex As WindowsApplicationException
 
@@ -885,20 +885,20 @@ Namespace My.Component
     ''' <param name="chart"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Friend Shared Function All4SeriesOK(ByVal resources As TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager, ByVal workbook As Excel.Workbook, ByVal NumSheet As Integer, ByVal chart As Excel.Chart) As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
+    Friend Shared Function All4SeriesOK(ByVal resources As TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager, ByVal workbook As Microsoft.Office.Interop.Excel.Workbook, ByVal NumSheet As Integer, ByVal chart As Microsoft.Office.Interop.Excel.Chart) As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
 
       Dim msgBoxContent As New TelbeFen.Mediaplus.Client.Plugin.Base.V1.Forms.MessageBoxContent
 
-      Dim sheet As Excel.Worksheet = Nothing
+      Dim sheet As Microsoft.Office.Interop.Excel.Worksheet = Nothing
 
-      Dim serie1, serie2, serie3, serie4 As Excel.Series
+      Dim serie1, serie2, serie3, serie4 As Microsoft.Office.Interop.Excel.Series
 
       TraceHelp.DebutTrace("PreTest", "All4SeriesOK")
 
       Try
 
         ' Check that the number of series affected to the new histogram is equal to 4
-        If CType(chart.SeriesCollection(), Excel.SeriesCollection).Count <> 4 Then
+        If CType(chart.SeriesCollection(), Microsoft.Office.Interop.Excel.SeriesCollection).Count <> 4 Then
           msgBoxContent.Message = resources.GetStringValue("General_Message_D")
           msgBoxContent.Title = resources.GetStringValue("MessageBox_Title_Warning")
           msgBoxContent.Buttons = MessageBoxButtons.OK
@@ -914,13 +914,13 @@ Namespace My.Component
         ' read =SERIES('Sheet A'!$G$4,'Sheet A'!$H$3:$K$3,'Sheet A'!$H$4:$K$4,1): the name comes
         ' from G, the categories from H3:K3 shared by all series, the values from the same row in
         ' H:K, and the last argument is the plot order.
-        serie1 = CType(chart.SeriesCollection(1), Excel.Series)
-        serie2 = CType(chart.SeriesCollection(2), Excel.Series)
-        serie3 = CType(chart.SeriesCollection(3), Excel.Series)
-        serie4 = CType(chart.SeriesCollection(4), Excel.Series)
+        serie1 = CType(chart.SeriesCollection(1), Microsoft.Office.Interop.Excel.Series)
+        serie2 = CType(chart.SeriesCollection(2), Microsoft.Office.Interop.Excel.Series)
+        serie3 = CType(chart.SeriesCollection(3), Microsoft.Office.Interop.Excel.Series)
+        serie4 = CType(chart.SeriesCollection(4), Microsoft.Office.Interop.Excel.Series)
 
         ' Check formulas of each series of the 4 series
-        sheet = CType(workbook.Sheets(NumSheet), Excel.Worksheet)
+        sheet = CType(workbook.Sheets(NumSheet), Microsoft.Office.Interop.Excel.Worksheet)
 
         ' Check that the series correspond to the lines 4,5,6,7 (first column containing the numbers of lines 4,5,6,7)
         If serie1.Formula.ToString() <> "=SERIES('" & sheet.Name & "'!$G$4,'" & sheet.Name & "'!$H$3:$K$3,'" & sheet.Name & "'!$H$4:$K$4,1)" Or _
@@ -941,7 +941,7 @@ Namespace My.Component
         TraceHelp.FinTrace("PreTest", "All4SeriesOK", "Ok")
 
         ' ReadyState
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.AllTestsSuccessful)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
       Catch ex As WindowsApplicationException
 
@@ -986,13 +986,13 @@ Namespace My.Component
     ''' <param name="chart"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Friend Shared Function All5SeriesOK(ByVal resources As TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager, ByVal workbook As Excel.Workbook, ByVal NumSheet As Integer, ByVal chart As Excel.Chart) As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
+    Friend Shared Function All5SeriesOK(ByVal resources As TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager, ByVal workbook As Microsoft.Office.Interop.Excel.Workbook, ByVal NumSheet As Integer, ByVal chart As Microsoft.Office.Interop.Excel.Chart) As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
 
       Dim msgBoxContent As New TelbeFen.Mediaplus.Client.Plugin.Base.V1.Forms.MessageBoxContent
 
-      Dim sheet As Excel.Worksheet = Nothing
+      Dim sheet As Microsoft.Office.Interop.Excel.Worksheet = Nothing
 
-      Dim serie1, serie2, serie3, serie4, serie5 As Excel.Series
+      Dim serie1, serie2, serie3, serie4, serie5 As Microsoft.Office.Interop.Excel.Series
 
       TraceHelp.DebutTrace("PreTest", "All5SeriesOK")
 
@@ -1002,7 +1002,7 @@ Namespace My.Component
       Try
 
         ' Check that the chart contains only one chart group
-        If CType(chart.ChartGroups(), Excel.ChartGroups).Count <> 1 Then
+        If CType(chart.ChartGroups(), Microsoft.Office.Interop.Excel.ChartGroups).Count <> 1 Then
           msgBoxContent.Message = resources.GetStringValue("General_Message_D")
           msgBoxContent.Title = resources.GetStringValue("MessageBox_Title_Warning")
           msgBoxContent.Buttons = MessageBoxButtons.OK
@@ -1014,7 +1014,7 @@ Namespace My.Component
         End If
 
         ' Check that the number of series affected to the new histogram is equal to 5
-        If CType(chart.SeriesCollection(), Excel.SeriesCollection).Count <> 5 Then
+        If CType(chart.SeriesCollection(), Microsoft.Office.Interop.Excel.SeriesCollection).Count <> 5 Then
           msgBoxContent.Message = resources.GetStringValue("General_Message_D")
           msgBoxContent.Title = resources.GetStringValue("MessageBox_Title_Warning")
           msgBoxContent.Buttons = MessageBoxButtons.OK
@@ -1029,13 +1029,13 @@ Namespace My.Component
         ' 4 to 8. Series 5 must read =SERIES('Sheet A'!$G$8,'Sheet A'!$H$3:$K$3,'Sheet
         ' A'!$H$8:$K$8,5) for a sheet named Sheet A. Indices 1 to 5 are read only after the count
         ' check.
-        sheet = CType(workbook.Sheets(NumSheet), Excel.Worksheet)
+        sheet = CType(workbook.Sheets(NumSheet), Microsoft.Office.Interop.Excel.Worksheet)
 
-        serie1 = CType(chart.SeriesCollection(1), Excel.Series)
-        serie2 = CType(chart.SeriesCollection(2), Excel.Series)
-        serie3 = CType(chart.SeriesCollection(3), Excel.Series)
-        serie4 = CType(chart.SeriesCollection(4), Excel.Series)
-        serie5 = CType(chart.SeriesCollection(5), Excel.Series)
+        serie1 = CType(chart.SeriesCollection(1), Microsoft.Office.Interop.Excel.Series)
+        serie2 = CType(chart.SeriesCollection(2), Microsoft.Office.Interop.Excel.Series)
+        serie3 = CType(chart.SeriesCollection(3), Microsoft.Office.Interop.Excel.Series)
+        serie4 = CType(chart.SeriesCollection(4), Microsoft.Office.Interop.Excel.Series)
+        serie5 = CType(chart.SeriesCollection(5), Microsoft.Office.Interop.Excel.Series)
 
         ' Check that the series correspond to the lines 4,5,6,7,8 (first column containing the numbers of lines 4,5,6,7,8)
         If serie1.Formula.ToString() <> "=SERIES('" & sheet.Name & "'!$G$4,'" & sheet.Name & "'!$H$3:$K$3,'" & sheet.Name & "'!$H$4:$K$4,1)" Or _
@@ -1057,7 +1057,7 @@ Namespace My.Component
         TraceHelp.FinTrace("PreTest", "All5SeriesOK", "Ok")
 
         ' ReadyState
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.AllTestsSuccessful)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
       Catch ex As WindowsApplicationException
 
@@ -1096,19 +1096,19 @@ Namespace My.Component
     ''' <param name="NumSheet"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Friend Shared Function IsShapeOK(ByVal resources As TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager, ByVal workbook As Excel.Workbook, ByVal NumSheet As Integer, ByVal listShape As List(Of KeyValuePair(Of String, MsoShapeType))) As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
+    Friend Shared Function IsShapeOK(ByVal resources As TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager, ByVal workbook As Microsoft.Office.Interop.Excel.Workbook, ByVal NumSheet As Integer, ByVal listShape As List(Of KeyValuePair(Of String, MsoShapeType))) As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
 
       Dim msgBoxContent As New TelbeFen.Mediaplus.Client.Plugin.Base.V1.Forms.MessageBoxContent
 
-      Dim sheet As Excel.Worksheet = Nothing
-      Dim shape As Excel.Shape = Nothing
+      Dim sheet As Microsoft.Office.Interop.Excel.Worksheet = Nothing
+      Dim shape As Microsoft.Office.Interop.Excel.Shape = Nothing
       Dim boolShapeIsOk As Boolean = False
 
       TraceHelp.DebutTrace("PreTest", "IsShapeOK")
 
       Try
 
-        sheet = CType(workbook.Sheets(NumSheet), Excel.Worksheet)
+        sheet = CType(workbook.Sheets(NumSheet), Microsoft.Office.Interop.Excel.Worksheet)
 
         ' Check that necessary Shapes are in the Worksheet
         For Each shapeToFind In listShape
@@ -1143,7 +1143,7 @@ Namespace My.Component
         TraceHelp.FinTrace("PreTest", "IsShapeOK", "Ok")
 
         ' ReadyState
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.AllTestsSuccessful)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
       Catch ex As WindowsApplicationException
 
@@ -1180,7 +1180,7 @@ Namespace My.Component
     ''' <param name="sheet"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Friend Shared Function IsListObjectsNumberOk(ByVal resources As TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager, ByVal sheet As Excel.Worksheet) As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
+    Friend Shared Function IsListObjectsNumberOk(ByVal resources As TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager, ByVal sheet As Microsoft.Office.Interop.Excel.Worksheet) As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
 
       Dim msgBoxContent As New TelbeFen.Mediaplus.Client.Plugin.Base.V1.Forms.MessageBoxContent
 
@@ -1206,7 +1206,7 @@ Namespace My.Component
         TraceHelp.FinTrace("PreTest", "IsListObjectsNumberOk", "Ok")
 
         ' ReadyState
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.AllTestsSuccessful)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
       Catch ex As WindowsApplicationException
 
@@ -1239,7 +1239,7 @@ Namespace My.Component
     ''' <param name="countFilter"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Friend Shared Function CountFilterOk(ByVal resources As TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager, ByVal sheet As Excel.Worksheet, _
+    Friend Shared Function CountFilterOk(ByVal resources As TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager, ByVal sheet As Microsoft.Office.Interop.Excel.Worksheet, _
         ByVal countFilter As Integer) As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
 
       Dim msgBoxContent As New TelbeFen.Mediaplus.Client.Plugin.Base.V1.Forms.MessageBoxContent
@@ -1270,7 +1270,7 @@ Namespace My.Component
         TraceHelp.FinTrace("PreTest", "CountFilterOk", "Ok")
 
         ' ReadyState
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.AllTestsSuccessful)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
       Catch ex As WindowsApplicationException
 
@@ -1312,7 +1312,7 @@ Namespace My.Component
         ' A chart sheet being active makes the cast to Worksheet throw. That case is reported with
         ' the IsSheetActive error number instead of the message. Waiting for manual action is used
         ' because the user has to select the tab before the run can continue.
-        If Not CType(ApplicationManager.Application.ActiveSheet, Excel.Worksheet).Equals(sheet) Then ' SWF - Translation with filename can be different
+        If Not CType(ApplicationManager.Application.ActiveSheet, Microsoft.Office.Interop.Excel.Worksheet).Equals(sheet) Then ' SWF - Translation with filename can be different
           ' Inform the user that the Active Worksheet is not the target Worksheet of the operation.
           msgBoxContent.Message = resources.GetStringValue("General_Message_K") ' Vous devez rendre cet onglet actif. SWF - PreventDialogBox
           msgBoxContent.Title = resources.GetStringValue("MessageBox_Title_Warning")
@@ -1328,7 +1328,7 @@ Namespace My.Component
         TraceHelp.FinTrace("PreTest", "IsSheetActive", "Ok")
 
         ' ReadyState
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.AllTestsSuccessful)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
       Catch ex As WindowsApplicationException
 
@@ -1360,7 +1360,7 @@ Namespace My.Component
     ''' <param name="sheet"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Friend Shared Function IsPivotTableNumberOK(ByVal resources As TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager, ByVal sheet As Excel.Worksheet) As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
+    Friend Shared Function IsPivotTableNumberOK(ByVal resources As TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager, ByVal sheet As Microsoft.Office.Interop.Excel.Worksheet) As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
 
       Dim msgBoxContent As New TelbeFen.Mediaplus.Client.Plugin.Base.V1.Forms.MessageBoxContent
 
@@ -1387,7 +1387,7 @@ Namespace My.Component
         TraceHelp.FinTrace("PreTest", "IsPivotTableNumberOK", "Ok")
 
         ' ReadyState
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.AllTestsSuccessful)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
       Catch ex As WindowsApplicationException
 
@@ -1421,7 +1421,7 @@ Namespace My.Component
     ''' <param name="workbook"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Friend Shared Function IsShared(ByVal resources As TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager, ByVal workbook As Excel.Workbook) As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
+    Friend Shared Function IsShared(ByVal resources As TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager, ByVal workbook As Microsoft.Office.Interop.Excel.Workbook) As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
 
       Dim _msgBoxContent As New TelbeFen.Mediaplus.Client.Plugin.Base.V1.Forms.MessageBoxContent
 
@@ -1447,7 +1447,7 @@ Namespace My.Component
         TraceHelp.FinTrace("PreTest", "IsShared", "Ok")
 
         ' ReadyState
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.AllTestsSuccessful)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
       Catch ex As WindowsApplicationException
 
@@ -1481,11 +1481,11 @@ Namespace My.Component
     ''' <returns></returns>
     ''' <remarks></remarks>
     Friend Shared Function IsValidCell(ByVal resources As TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager, ByVal worksheet As Microsoft.Office.Interop.Excel.Worksheet, _
-                              ByVal refRange As String()) As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
+                              ByVal ParamArray refRange As String()) As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
 
       Dim msgBoxContent As New TelbeFen.Mediaplus.Client.Plugin.Base.V1.Forms.MessageBoxContent
-      Dim range As Excel.Range = Nothing
-      Dim cellule As Excel.Range = Nothing
+      Dim range As Microsoft.Office.Interop.Excel.Range = Nothing
+      Dim cellule As Microsoft.Office.Interop.Excel.Range = Nothing
       Dim comtools As New TelbeFen.Mediaplus.Components.Office.V2016.Excel.AssignedUnits.Tools.Common()
 
       TraceHelp.DebutTrace("PreTest", "IsValidCell")
@@ -1516,7 +1516,7 @@ Namespace My.Component
         TraceHelp.FinTrace("PreTest", "IsValidCell", "Ok")
 
         ' ReadyState
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.AllTestsSuccessful)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
       Catch ex As WindowsApplicationException
 
@@ -1554,11 +1554,11 @@ Namespace My.Component
     ''' <returns></returns>
     ''' <remarks></remarks>
     Friend Shared Function IsEmptyCell(ByVal resources As TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager, ByVal worksheet As Microsoft.Office.Interop.Excel.Worksheet, _
-                              ByVal refRange As String()) As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
+                              ByVal ParamArray refRange As String()) As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
 
       Dim msgBoxContent As New TelbeFen.Mediaplus.Client.Plugin.Base.V1.Forms.MessageBoxContent
-      Dim range As Excel.Range = Nothing
-      Dim cellule As Excel.Range = Nothing
+      Dim range As Microsoft.Office.Interop.Excel.Range = Nothing
+      Dim cellule As Microsoft.Office.Interop.Excel.Range = Nothing
       Dim comtools As New TelbeFen.Mediaplus.Components.Office.V2016.Excel.AssignedUnits.Tools.Common()
 
       TraceHelp.DebutTrace("PreTest", "IsEmptyCell")
@@ -1594,7 +1594,7 @@ Namespace My.Component
         TraceHelp.FinTrace("PreTest", "IsEmptyCell", "Ok")
 
         ' ReadyState
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.AllTestsSuccessful)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
       Catch ex As WindowsApplicationException
 
@@ -1677,9 +1677,9 @@ Namespace My.Component
         ' address, such as the String "B4:B6". When one key covers several cells, every cell is
         ' compared with the same value.
         For Each reference As KeyValuePair(Of K, V) In referenceCells
-          Dim range As Excel.Range = worksheet.Range(reference.Key)
+          Dim range As Microsoft.Office.Interop.Excel.Range = worksheet.Range(reference.Key)
 
-          For Each cellule As Excel.Range In range
+          For Each cellule As Microsoft.Office.Interop.Excel.Range In range
 
             ' type applies to every reference in the list. References that need different
             ' comparisons must be checked in separate calls.
@@ -1724,7 +1724,7 @@ Namespace My.Component
         TraceHelp.FinTrace("PreTest", "HasModifiedCells", "Ok")
 
         'ReadyState
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.AllTestsSuccessful)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
       Catch ex As WindowsApplicationException
 
@@ -1762,8 +1762,8 @@ Namespace My.Component
                               ByVal refRange As String()) As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
 
       Dim msgBoxContent As New TelbeFen.Mediaplus.Client.Plugin.Base.V1.Forms.MessageBoxContent
-      Dim range As Excel.Range = Nothing
-      Dim cellule As Excel.Range = Nothing
+      Dim range As Microsoft.Office.Interop.Excel.Range = Nothing
+      Dim cellule As Microsoft.Office.Interop.Excel.Range = Nothing
 
       TraceHelp.DebutTrace("PreTest", "valueZeroInCells")
 
@@ -1794,7 +1794,7 @@ Namespace My.Component
         TraceHelp.FinTrace("PreTest", "valueZeroInCells", "Ok")
 
         ' ReadyState
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.AllTestsSuccessful)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
       Catch ex As WindowsApplicationException
 
@@ -1833,8 +1833,8 @@ Namespace My.Component
                               ByVal refRange As String(), ByVal typeCell As String, Optional ByVal isHour As Boolean = False) As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
 
       Dim msgBoxContent As New TelbeFen.Mediaplus.Client.Plugin.Base.V1.Forms.MessageBoxContent
-      Dim range As Excel.Range = Nothing
-      Dim cellule As Excel.Range = Nothing
+      Dim range As Microsoft.Office.Interop.Excel.Range = Nothing
+      Dim cellule As Microsoft.Office.Interop.Excel.Range = Nothing
 
       TraceHelp.DebutTrace("PreTest", "TypeCellsOk")
 
@@ -1885,7 +1885,7 @@ Namespace My.Component
         TraceHelp.FinTrace("PreTest", "TypeCellsOk", "Ok")
 
         ' ReadyState
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.AllTestsSuccessful)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
       Catch ex As WindowsApplicationException
 
@@ -1922,7 +1922,7 @@ Namespace My.Component
                               ByVal refRange As String()) As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
 
       Dim msgBoxContent As New TelbeFen.Mediaplus.Client.Plugin.Base.V1.Forms.MessageBoxContent
-      Dim range As Excel.Range = Nothing
+      Dim range As Microsoft.Office.Interop.Excel.Range = Nothing
 
       TraceHelp.DebutTrace("PreTest", "HasMergedCell")
 
@@ -1933,7 +1933,7 @@ Namespace My.Component
           range = worksheet.Range(_refRange)
           ' Each cell is tested on its own. A cell inside any merged area reports True even when
           ' the merge extends outside refRange, and one such cell stops the run.
-          For Each cellule As Excel.Range In range
+          For Each cellule As Microsoft.Office.Interop.Excel.Range In range
             ' The cell is merged
             If Convert.ToBoolean(cellule.MergeCells) Then
               msgBoxContent.Message = resources.GetStringValue("General_Message_D")
@@ -1951,7 +1951,7 @@ Namespace My.Component
         TraceHelp.FinTrace("PreTest", "HasMergedCell", "Ok")
 
         ' ReadyState
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.AllTestsSuccessful)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
       Catch ex As WindowsApplicationException
 

@@ -159,11 +159,11 @@ Namespace My.Component
 
 #Region "CloseWorkingFile"
         <Diagnostics.DebuggerNonUserCodeAttribute()> _
-        Friend Shared Sub CloseWorkingFile(ByVal resources As Client.Plugin.Base.V1.ResourceManager, ByVal countFile As Integer, _
+        Friend Shared Sub CloseWorkingFile(ByVal resources As Client.Plugin.Base.V1.ResourceManager, Optional ByVal countFile As Integer = 1, _
                                            Optional ByVal saveDoc As Boolean = True)
             Const Functionname As String = "CloseWorkingFile"
             Const ClassName As String = "TestComplete"
-            Dim workbook As Excel.Workbook = Nothing
+            Dim workbook As Microsoft.Office.Interop.Excel.Workbook = Nothing
             Tools.TraceHelp.DebutTrace(ClassName, Functionname)
             Try
                 ' Looks up resource keys File_DestinationName_1 to File_DestinationName_countFile.
@@ -203,7 +203,7 @@ Namespace My.Component
             Tools.TraceHelp.DebutTrace(ClassName, Functionname)
             Try
                 For j As Integer = 1 To countFile
-                    For Each workbook As Excel.Workbook In ApplicationManager.Application.Workbooks
+                    For Each workbook As Microsoft.Office.Interop.Excel.Workbook In ApplicationManager.Application.Workbooks
                         If workbook.Name.ToLower = resources.GetStringValue(Convert.ToString("File_DestinationName_" & j)).ToLower Then
                             ' ExecuteMso runs the ribbon commands as if they were clicked in
                             ' Excel, instead of the Workbook object-model calls that
@@ -233,7 +233,7 @@ Namespace My.Component
         Friend Shared Sub CloseNewFiles()
             Const Functionname As String = "CloseNewFiles"
             Const ClassName As String = "TestComplete"
-            Dim workbook As Excel.Workbook = Nothing
+            Dim workbook As Microsoft.Office.Interop.Excel.Workbook = Nothing
             Tools.TraceHelp.DebutTrace(ClassName, Functionname)
             Try
                 For Each workbook In ApplicationManager.Application.Workbooks
@@ -265,7 +265,7 @@ Namespace My.Component
         Friend Shared Sub CloseNewFiles101()
             Const Functionname As String = "CloseNewFiles101"
             Const ClassName As String = "TestComplete"
-            Dim workbook As Excel.Workbook = Nothing
+            Dim workbook As Microsoft.Office.Interop.Excel.Workbook = Nothing
             Tools.TraceHelp.DebutTrace(ClassName, Functionname)
             Try
                 For Each workbook In ApplicationManager.Application.Workbooks
@@ -301,7 +301,7 @@ Namespace My.Component
             Try
                 ' Returns on the first iteration, so any open workbook at all yields the warning
                 ' dialog. Only an empty Workbooks collection gives Ok.
-                For Each workbook As Excel.Workbook In ApplicationManager.Application.Workbooks
+                For Each workbook As Microsoft.Office.Interop.Excel.Workbook In ApplicationManager.Application.Workbooks
                     messageBoxContent.Message = resources.GetStringValue("General_Message_AO")
                     messageBoxContent.Title = resources.GetStringValue("MessageBox_Title_Warning")
                     messageBoxContent.Buttons = MessageBoxButtons.OK

@@ -238,7 +238,7 @@ Public Class Manager
             Return False
         Else
             ' Any ready state other than Executable refuses the quit.
-            If My.Component.PreTest.IsInEditMode(Me.Resources).ReadyState <> AU.ReadyState.EnuReadyState.Executable Then
+            If AssignedUnits.My.Component.PreTest.IsInEditMode(Me.Resources).ReadyState <> AU.ReadyState.EnuReadyState.Ok Then
                 msgboxContent = New MessageBoxContent
                 With msgboxContent
                     .Buttons = MessageBoxButtons.OK
@@ -304,7 +304,7 @@ Public Class Manager
         MyBase.MessageBoxOnShown(sender, e)
         ' Whatever wait dialog is open is closed when the message box appears, so the box is not
         ' hidden behind it.
-        ApplicationManager.CloseWaitDialog(WaitDialogManager.WaitDialogShowState.Quit)
+        ApplicationManager.CloseWaitDialog(WaitDialogManager.WaitDialogShowState.AfterQuitExercice)
     End Sub
     ''' <summary>
     ''' Evènement intervenant lors de la fermeture de la  MsgBox de lancement du Test
@@ -317,16 +317,16 @@ Public Class Manager
         ' last recorded mode is reopened; None or Quit reopen nothing.
         If Me.pioOptions.UseWaitDialog Then
             Select Case Me.currentMode
-                Case WaitDialogManager.WaitDialogShowState.NextAU
+                Case WaitDialogManager.WaitDialogShowState.GoToNextAU
                     ' These arguments must match those passed by the matching Manage method, so
                     ' the reopened dialog behaves like the first one.
-                    ApplicationManager.StartWaitDialog(WaitDialogManager.WaitDialogShowState.NextAU, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 2000, 1000)
-                Case WaitDialogManager.WaitDialogShowState.RestartAU
-                    ApplicationManager.StartWaitDialog(WaitDialogManager.WaitDialogShowState.RestartAU, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 0, 1000)
+                    ApplicationManager.StartWaitDialog(WaitDialogManager.WaitDialogShowState.GoToNextAU, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 2000, 1000)
+                Case WaitDialogManager.WaitDialogShowState.TestCurrentAU
+                    ApplicationManager.StartWaitDialog(WaitDialogManager.WaitDialogShowState.TestCurrentAU, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 0, 1000)
                 Case WaitDialogManager.WaitDialogShowState.TestCompleteCurrentAU
                     ApplicationManager.StartWaitDialog(WaitDialogManager.WaitDialogShowState.TestCompleteCurrentAU, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 0, 1000)
-                Case WaitDialogManager.WaitDialogShowState.RestartExercices
-                    ApplicationManager.StartWaitDialog(WaitDialogManager.WaitDialogShowState.RestartExercices, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 2000, 1000)
+                Case WaitDialogManager.WaitDialogShowState.StartAgainExercice
+                    ApplicationManager.StartWaitDialog(WaitDialogManager.WaitDialogShowState.StartAgainExercice, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 2000, 1000)
             End Select
 
 
@@ -345,12 +345,12 @@ Public Class Manager
         If Me.pioOptions.UseWaitDialog Then
             ' The mode is recorded before the dialog starts so that MessageBoxOnClosed can reopen
             ' the same dialog if a message box comes up during the step.
-            Me.currentMode = WaitDialogManager.WaitDialogShowState.NextAU
-            ApplicationManager.StartWaitDialog(WaitDialogManager.WaitDialogShowState.NextAU, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 2000, 1000)
+            Me.currentMode = WaitDialogManager.WaitDialogShowState.GoToNextAU
+            ApplicationManager.StartWaitDialog(WaitDialogManager.WaitDialogShowState.GoToNextAU, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 2000, 1000)
         End If
         MyBase.ManageGoToNextAU()
         ' Closing happens even when UseWaitDialog is False.
-        ApplicationManager.CloseWaitDialog(WaitDialogManager.WaitDialogShowState.NextAU)
+        ApplicationManager.CloseWaitDialog(WaitDialogManager.WaitDialogShowState.GoToNextAU)
     End Sub
     ''' <summary>
     ''' Manager - Prise en compte de l'affichage de la fenetre d'attente au démarrage de l'exo courant
@@ -359,11 +359,11 @@ Public Class Manager
         If Me.pioOptions.UseWaitDialog Then
             ' RestartAU is recorded even though this runs the test of the current exercise;
             ' MessageBoxOnClosed relies on this value.
-            Me.currentMode = WaitDialogManager.WaitDialogShowState.RestartAU
-            ApplicationManager.StartWaitDialog(WaitDialogManager.WaitDialogShowState.RestartAU, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 0, 1000)
+            Me.currentMode = WaitDialogManager.WaitDialogShowState.TestCurrentAU
+            ApplicationManager.StartWaitDialog(WaitDialogManager.WaitDialogShowState.TestCurrentAU, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 0, 1000)
         End If
         Dim retour As Boolean = MyBase.ManageTestCurrentAU
-        ApplicationManager.CloseWaitDialog(WaitDialogManager.WaitDialogShowState.RestartAU)
+        ApplicationManager.CloseWaitDialog(WaitDialogManager.WaitDialogShowState.TestCurrentAU)
         Return retour
     End Function
     ''' <summary>
@@ -385,18 +385,18 @@ Public Class Manager
         If Me.pioOptions.UseWaitDialog Then
             ' Recorded before the base call so a message box raised during the restart can bring
             ' back this dialog.
-            Me.currentMode = WaitDialogManager.WaitDialogShowState.RestartExercices
-            ApplicationManager.StartWaitDialog(WaitDialogManager.WaitDialogShowState.RestartExercices, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 2000, 1000)
+            Me.currentMode = WaitDialogManager.WaitDialogShowState.StartAgainExercice
+            ApplicationManager.StartWaitDialog(WaitDialogManager.WaitDialogShowState.StartAgainExercice, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 2000, 1000)
         End If
         MyBase.FormsManagerOnStartAgain()
-        ApplicationManager.CloseWaitDialog(WaitDialogManager.WaitDialogShowState.RestartExercices)
+        ApplicationManager.CloseWaitDialog(WaitDialogManager.WaitDialogShowState.StartAgainExercice)
     End Sub
     ''' <summary>
     ''' Manager - Evènement jouant lorsque l'utilisateur quitte
     ''' </summary>
     Protected Overrides Sub FormsManagerOnQuit()
         MyBase.FormsManagerOnQuit()
-        ApplicationManager.CloseWaitDialog(WaitDialogManager.WaitDialogShowState.Quit)
+        ApplicationManager.CloseWaitDialog(WaitDialogManager.WaitDialogShowState.AfterQuitExercice)
     End Sub
 
     ''' <summary>
@@ -404,7 +404,7 @@ Public Class Manager
     ''' the error.
     ''' </summary>
     Private Sub ThrowException(SerializedException As String) Handles MyBase.ExceptionThrown
-        ApplicationManager.CloseWaitDialog(WaitDialogManager.WaitDialogShowState.Quit)
+        ApplicationManager.CloseWaitDialog(WaitDialogManager.WaitDialogShowState.AfterQuitExercice)
     End Sub
 #End Region
 

@@ -1,7 +1,7 @@
 Imports TelbeFen.Mediaplus.Components.Office.V2016.Excel.AssignedUnits
 Imports TelbeFen.Mediaplus.Components.Office.V2016.Excel.AssignedUnits.My.Resources
 
-Namespace Global.TelbeFen.Mediaplus.Components.Office.V2016.Excel
+Namespace Global.TelbeFen.Mediaplus.Components.Office.V2016.Excel.AssignedUnits.Tools
     ''' <summary>
     ''' Only shared members, with a private constructor, so the class is never instantiated or
     ''' inherited.

@@ -1,7 +1,15 @@
 Imports TelbeFen.Mediaplus.Components.Office.V2016.Excel.AssignedUnits
 Imports System.Diagnostics
-Namespace Global.TelbeFen.Mediaplus.Components.Office.V2016.Excel
+Namespace Global.TelbeFen.Mediaplus.Components.Office.V2016.Excel.AssignedUnits.Tools
 Public Class TraceHelp
+
+    ''' <summary>
+    ''' Niveau de trace d'une fonction : les erreurs seules, ou tout.
+    ''' </summary>
+    Public Enum enuNiveauTrace
+        NiveauErreur
+        NiveauTout
+    End Enum
 
     ''' <summary>
     ''' Unindents before writing, so the end line lines up with its start line.

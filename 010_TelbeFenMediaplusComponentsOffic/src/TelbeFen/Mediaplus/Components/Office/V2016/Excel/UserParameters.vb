@@ -2,7 +2,7 @@ Imports TelbeFen.Mediaplus.Components.Office.V2016.Excel.AssignedUnits
 Imports TelbeFen.Common.Exceptions
 Imports TelbeFen.Mediaplus.Components.Office.V2016.Excel.AssignedUnits.My.Resources
 
-Namespace Global.TelbeFen.Mediaplus.Components.Office.V2016.Excel
+Namespace Global.TelbeFen.Mediaplus.Components.Office.V2016.Excel.AssignedUnits.Tools
 ''' <summary>
 ''' A plain holder of display preferences. The setters store values as given, without validation.
 ''' </summary>

@@ -1,0 +1,1277 @@
+' Stand-in for Excel's object model (Microsoft.Office.Interop.Excel): the further members the parts
+' reach, as plain state: a property keeps what is set (per arguments), a method does nothing.
+Namespace Global.Microsoft.Office.Interop.Excel
+
+    Partial Public Class Axis
+        Private ReadOnly pioState As New StandInState()
+        Public Property TickLabels(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("TickLabels", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("TickLabels", value, a1, a2)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class Border
+        Private ReadOnly pioState As New StandInState()
+        Public Property Color(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("Color", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("Color", value, a1, a2)
+            End Set
+        End Property
+        Public Property LineStyle(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("LineStyle", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("LineStyle", value, a1, a2)
+            End Set
+        End Property
+        Public Property TintAndShade(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("TintAndShade", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("TintAndShade", value, a1, a2)
+            End Set
+        End Property
+        Public Property Weight(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("Weight", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("Weight", value, a1, a2)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class Borders
+        Private ReadOnly pioState As New StandInState()
+        Default Public Property Item(ByVal index As Object, Optional ByVal a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("Item", Function() New Border(), index, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("Item", value, index, a2)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class Chart
+        Private ReadOnly pioState As New StandInState()
+        Public Function ApplyChartTemplate(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Return Nothing
+        End Function
+        Public Property ChartGroups(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("ChartGroups", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("ChartGroups", value, a1, a2)
+            End Set
+        End Property
+        Public Property HasAxis(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("HasAxis", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("HasAxis", value, a1, a2)
+            End Set
+        End Property
+        Public Property PageSetup(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("PageSetup", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("PageSetup", value, a1, a2)
+            End Set
+        End Property
+        Public Property PivotLayout(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("PivotLayout", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("PivotLayout", value, a1, a2)
+            End Set
+        End Property
+        Public Property Shapes(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("Shapes", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("Shapes", value, a1, a2)
+            End Set
+        End Property
+        Public Property chartArea(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("chartArea", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("chartArea", value, a1, a2)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class ChartGroup
+        Private ReadOnly pioState As New StandInState()
+        Public Property GapWidth(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("GapWidth", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("GapWidth", value, a1, a2)
+            End Set
+        End Property
+        Public Property Overlap(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("Overlap", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("Overlap", value, a1, a2)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class ChartGroups
+        Private ReadOnly pioState As New StandInState()
+        Public Property Count(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("Count", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("Count", value, a1, a2)
+            End Set
+        End Property
+        Public Property Item(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("Item", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("Item", value, a1, a2)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class ChartObject
+        Private ReadOnly pioState As New StandInState()
+        Public Function Activate(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Return Nothing
+        End Function
+    End Class
+
+    Partial Public Class DataLabels
+        Private ReadOnly pioState As New StandInState()
+        Public Function Delete(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Return Nothing
+        End Function
+        Public Property Item(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("Item", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("Item", value, a1, a2)
+            End Set
+        End Property
+        Public Property NumberFormat(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("NumberFormat", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("NumberFormat", value, a1, a2)
+            End Set
+        End Property
+        Public Property Position(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("Position", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("Position", value, a1, a2)
+            End Set
+        End Property
+        Public Property ShowCategoryName(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("ShowCategoryName", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("ShowCategoryName", value, a1, a2)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class Filter
+        Private ReadOnly pioState As New StandInState()
+        Public Property Criteria1(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("Criteria1", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("Criteria1", value, a1, a2)
+            End Set
+        End Property
+        Public Property Criteria2(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("Criteria2", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("Criteria2", value, a1, a2)
+            End Set
+        End Property
+        Public Property [Operator](Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("Operator", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("Operator", value, a1, a2)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class Font
+        Private ReadOnly pioState As New StandInState()
+        Public Property FontStyle(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("FontStyle", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("FontStyle", value, a1, a2)
+            End Set
+        End Property
+        Public Property Strikethrough(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("Strikethrough", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("Strikethrough", value, a1, a2)
+            End Set
+        End Property
+        Public Property Subscript(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("Subscript", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("Subscript", value, a1, a2)
+            End Set
+        End Property
+        Public Property Superscript(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("Superscript", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("Superscript", value, a1, a2)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class FormatCondition
+        Private ReadOnly pioState As New StandInState()
+        Public Property Borders(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("Borders", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("Borders", value, a1, a2)
+            End Set
+        End Property
+        Public Property Font(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("Font", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("Font", value, a1, a2)
+            End Set
+        End Property
+        Public Property Formula1(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("Formula1", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("Formula1", value, a1, a2)
+            End Set
+        End Property
+        Public Property Interior(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("Interior", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("Interior", value, a1, a2)
+            End Set
+        End Property
+        Public Property [Operator](Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("Operator", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("Operator", value, a1, a2)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class Hyperlink
+        Private ReadOnly pioState As New StandInState()
+        Public Property ScreenTip(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("ScreenTip", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("ScreenTip", value, a1, a2)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class Interior
+        Private ReadOnly pioState As New StandInState()
+        Public Property PatternColorIndex(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("PatternColorIndex", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("PatternColorIndex", value, a1, a2)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class ListObject
+        Private ReadOnly pioState As New StandInState()
+        Public Property AutoFilter(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("AutoFilter", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("AutoFilter", value, a1, a2)
+            End Set
+        End Property
+        Public Property ShowHeaders(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("ShowHeaders", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("ShowHeaders", value, a1, a2)
+            End Set
+        End Property
+        Public Property ShowTableStyleColumnStripes(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("ShowTableStyleColumnStripes", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("ShowTableStyleColumnStripes", value, a1, a2)
+            End Set
+        End Property
+        Public Property ShowTableStyleFirstColumn(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("ShowTableStyleFirstColumn", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("ShowTableStyleFirstColumn", value, a1, a2)
+            End Set
+        End Property
+        Public Property ShowTableStyleLastColumn(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("ShowTableStyleLastColumn", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("ShowTableStyleLastColumn", value, a1, a2)
+            End Set
+        End Property
+        Public Property ShowTableStyleRowStripes(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("ShowTableStyleRowStripes", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("ShowTableStyleRowStripes", value, a1, a2)
+            End Set
+        End Property
+        Public Function Sort(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Return Nothing
+        End Function
+    End Class
+
+    Partial Public Class ModelTable
+        Private ReadOnly pioState As New StandInState()
+        Public Property SourceWorkbookConnection(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("SourceWorkbookConnection", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("SourceWorkbookConnection", value, a1, a2)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class My
+        Private ReadOnly pioState As New StandInState()
+        Public Function Component(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Return Nothing
+        End Function
+    End Class
+
+    Partial Public Class PageSetup
+        Private ReadOnly pioState As New StandInState()
+        Public Property CenterHorizontally(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("CenterHorizontally", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("CenterHorizontally", value, a1, a2)
+            End Set
+        End Property
+        Public Property DifferentFirstPageHeaderFooter(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("DifferentFirstPageHeaderFooter", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("DifferentFirstPageHeaderFooter", value, a1, a2)
+            End Set
+        End Property
+        Public Property LeftFooter(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("LeftFooter", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("LeftFooter", value, a1, a2)
+            End Set
+        End Property
+        Public Property OddAndEvenPagesHeaderFooter(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("OddAndEvenPagesHeaderFooter", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("OddAndEvenPagesHeaderFooter", value, a1, a2)
+            End Set
+        End Property
+        Public Property PrintTitleColumns(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("PrintTitleColumns", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("PrintTitleColumns", value, a1, a2)
+            End Set
+        End Property
+        Public Property RightHeader(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("RightHeader", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("RightHeader", value, a1, a2)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class PivotField
+        Private ReadOnly pioState As New StandInState()
+        Public Property SourceName(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("SourceName", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("SourceName", value, a1, a2)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class PivotTable
+        Private ReadOnly pioState As New StandInState()
+        Public Property ColumnFields(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("ColumnFields", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("ColumnFields", value, a1, a2)
+            End Set
+        End Property
+        Public Property DataFields(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("DataFields", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("DataFields", value, a1, a2)
+            End Set
+        End Property
+        Public Property LayoutRowDefault(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("LayoutRowDefault", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("LayoutRowDefault", value, a1, a2)
+            End Set
+        End Property
+        Public Property RowFields(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("RowFields", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("RowFields", value, a1, a2)
+            End Set
+        End Property
+        Public Property Slicers(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("Slicers", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("Slicers", value, a1, a2)
+            End Set
+        End Property
+        Public Property SourceData(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("SourceData", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("SourceData", value, a1, a2)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class Points
+        Private ReadOnly pioState As New StandInState()
+        Public Property Count(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("Count", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("Count", value, a1, a2)
+            End Set
+        End Property
+        Public Property Item(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("Item", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("Item", value, a1, a2)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class QueryTable
+        Private ReadOnly pioState As New StandInState()
+        Public Property AdjustColumnWidth(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("AdjustColumnWidth", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("AdjustColumnWidth", value, a1, a2)
+            End Set
+        End Property
+        Public Property FieldNames(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("FieldNames", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("FieldNames", value, a1, a2)
+            End Set
+        End Property
+        Public Property FillAdjacentFormulas(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("FillAdjacentFormulas", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("FillAdjacentFormulas", value, a1, a2)
+            End Set
+        End Property
+        Public Property PreserveFormatting(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("PreserveFormatting", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("PreserveFormatting", value, a1, a2)
+            End Set
+        End Property
+        Public Property RefreshOnFileOpen(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("RefreshOnFileOpen", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("RefreshOnFileOpen", value, a1, a2)
+            End Set
+        End Property
+        Public Property RefreshPeriod(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("RefreshPeriod", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("RefreshPeriod", value, a1, a2)
+            End Set
+        End Property
+        Public Property RefreshStyle(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("RefreshStyle", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("RefreshStyle", value, a1, a2)
+            End Set
+        End Property
+        Public Property RowNumbers(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("RowNumbers", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("RowNumbers", value, a1, a2)
+            End Set
+        End Property
+        Public Property SaveData(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("SaveData", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("SaveData", value, a1, a2)
+            End Set
+        End Property
+        Public Property SavePassword(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("SavePassword", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("SavePassword", value, a1, a2)
+            End Set
+        End Property
+        Public Property TextFileColumnDataTypes(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("TextFileColumnDataTypes", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("TextFileColumnDataTypes", value, a1, a2)
+            End Set
+        End Property
+        Public Property TextFileCommaDelimiter(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("TextFileCommaDelimiter", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("TextFileCommaDelimiter", value, a1, a2)
+            End Set
+        End Property
+        Public Property TextFileConsecutiveDelimiter(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("TextFileConsecutiveDelimiter", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("TextFileConsecutiveDelimiter", value, a1, a2)
+            End Set
+        End Property
+        Public Property TextFileDecimalSeparator(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("TextFileDecimalSeparator", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("TextFileDecimalSeparator", value, a1, a2)
+            End Set
+        End Property
+        Public Property TextFileParseType(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("TextFileParseType", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("TextFileParseType", value, a1, a2)
+            End Set
+        End Property
+        Public Property TextFilePlatform(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("TextFilePlatform", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("TextFilePlatform", value, a1, a2)
+            End Set
+        End Property
+        Public Property TextFilePromptOnRefresh(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("TextFilePromptOnRefresh", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("TextFilePromptOnRefresh", value, a1, a2)
+            End Set
+        End Property
+        Public Property TextFileSemicolonDelimiter(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("TextFileSemicolonDelimiter", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("TextFileSemicolonDelimiter", value, a1, a2)
+            End Set
+        End Property
+        Public Property TextFileSpaceDelimiter(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("TextFileSpaceDelimiter", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("TextFileSpaceDelimiter", value, a1, a2)
+            End Set
+        End Property
+        Public Property TextFileStartRow(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("TextFileStartRow", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("TextFileStartRow", value, a1, a2)
+            End Set
+        End Property
+        Public Property TextFileTabDelimiter(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("TextFileTabDelimiter", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("TextFileTabDelimiter", value, a1, a2)
+            End Set
+        End Property
+        Public Property TextFileTextQualifier(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("TextFileTextQualifier", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("TextFileTextQualifier", value, a1, a2)
+            End Set
+        End Property
+        Public Property TextFileTrailingMinusNumbers(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("TextFileTrailingMinusNumbers", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("TextFileTrailingMinusNumbers", value, a1, a2)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class Range
+        Private ReadOnly pioState As New StandInState()
+        Public Property Borders(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("Borders", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("Borders", value, a1, a2)
+            End Set
+        End Property
+        Public Property FormatConditions(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("FormatConditions", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("FormatConditions", value, a1, a2)
+            End Set
+        End Property
+        Public Property FormulaHidden(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("FormulaHidden", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("FormulaHidden", value, a1, a2)
+            End Set
+        End Property
+        Public Property HasArray(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("HasArray", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("HasArray", value, a1, a2)
+            End Set
+        End Property
+        Public Property Hidden(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("Hidden", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("Hidden", value, a1, a2)
+            End Set
+        End Property
+        Public Property MergeArea(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("MergeArea", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("MergeArea", value, a1, a2)
+            End Set
+        End Property
+        Public Property OutlineLevel(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("OutlineLevel", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("OutlineLevel", value, a1, a2)
+            End Set
+        End Property
+        Public Property PageBreak(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("PageBreak", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("PageBreak", value, a1, a2)
+            End Set
+        End Property
+        Public Property Validation(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("Validation", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("Validation", value, a1, a2)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class Scenario
+        Private ReadOnly pioState As New StandInState()
+        Public Function ChangeScenario(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Return Nothing
+        End Function
+        Public Property ChangingCells(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("ChangingCells", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("ChangingCells", value, a1, a2)
+            End Set
+        End Property
+        Public Property Comment(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("Comment", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("Comment", value, a1, a2)
+            End Set
+        End Property
+        Public Property [Name](Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("Name", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("Name", value, a1, a2)
+            End Set
+        End Property
+        Public Function Show(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Return Nothing
+        End Function
+        Public Property Values(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("Values", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("Values", value, a1, a2)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class Scenarios
+        Private ReadOnly pioState As New StandInState()
+        Public Property Count(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("Count", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("Count", value, a1, a2)
+            End Set
+        End Property
+        Public Property Item(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("Item", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("Item", value, a1, a2)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class Series
+        Private ReadOnly pioState As New StandInState()
+        Public Function ApplyDataLabels(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Return Nothing
+        End Function
+        Public Property Border(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("Border", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("Border", value, a1, a2)
+            End Set
+        End Property
+        Public Function DataLabels(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Return Nothing
+        End Function
+        Public Property Format(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("Format", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("Format", value, a1, a2)
+            End Set
+        End Property
+        Public Property Points(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("Points", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("Points", value, a1, a2)
+            End Set
+        End Property
+        Public Function [Select](Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Return Nothing
+        End Function
+    End Class
+
+    Partial Public Class Shape
+        Private ReadOnly pioState As New StandInState()
+        Public Property AutoShapeType(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("AutoShapeType", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("AutoShapeType", value, a1, a2)
+            End Set
+        End Property
+        Public Property BottomRightCell(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("BottomRightCell", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("BottomRightCell", value, a1, a2)
+            End Set
+        End Property
+        Public Property ControlFormat(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("ControlFormat", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("ControlFormat", value, a1, a2)
+            End Set
+        End Property
+        Public Property Fill(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("Fill", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("Fill", value, a1, a2)
+            End Set
+        End Property
+        Public Property FormControlType(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("FormControlType", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("FormControlType", value, a1, a2)
+            End Set
+        End Property
+        Public Property Locked(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("Locked", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("Locked", value, a1, a2)
+            End Set
+        End Property
+        Public Function PictureFormat(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Return Nothing
+        End Function
+        Public Function ScaleHeight(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Return Nothing
+        End Function
+        Public Function ScaleWidth(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Return Nothing
+        End Function
+        Public Property SoftEdge(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("SoftEdge", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("SoftEdge", value, a1, a2)
+            End Set
+        End Property
+        Public Property TextEffect(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("TextEffect", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("TextEffect", value, a1, a2)
+            End Set
+        End Property
+        Public Property TextFrame2(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("TextFrame2", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("TextFrame2", value, a1, a2)
+            End Set
+        End Property
+        Public Property ThreeD(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("ThreeD", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("ThreeD", value, a1, a2)
+            End Set
+        End Property
+        Public Property TopLeftCell(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("TopLeftCell", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("TopLeftCell", value, a1, a2)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class Shapes
+        Private ReadOnly pioState As New StandInState()
+        Public Property AddChart(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("AddChart", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("AddChart", value, a1, a2)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class Slicer
+        Private ReadOnly pioState As New StandInState()
+        Public Property SlicerCache(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("SlicerCache", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("SlicerCache", value, a1, a2)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class SlicerItem
+        Private ReadOnly pioState As New StandInState()
+        Public Property [Name](Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("Name", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("Name", value, a1, a2)
+            End Set
+        End Property
+        Public Property Selected(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("Selected", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("Selected", value, a1, a2)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class SparklineGroup
+        Private ReadOnly pioState As New StandInState()
+        Public Property Points(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("Points", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("Points", value, a1, a2)
+            End Set
+        End Property
+        Public Property SeriesColor(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("SeriesColor", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("SeriesColor", value, a1, a2)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class SpellingOptions
+        Private ReadOnly pioState As New StandInState()
+        Public Property DictLang(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("DictLang", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("DictLang", value, a1, a2)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class TextBox
+        Private ReadOnly pioState As New StandInState()
+        Public Property [Name](Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("Name", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("Name", value, a1, a2)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class Validation
+        Private ReadOnly pioState As New StandInState()
+        Public Property ErrorMessage(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("ErrorMessage", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("ErrorMessage", value, a1, a2)
+            End Set
+        End Property
+        Public Property Formula1(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("Formula1", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("Formula1", value, a1, a2)
+            End Set
+        End Property
+        Public Property ShowError(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("ShowError", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("ShowError", value, a1, a2)
+            End Set
+        End Property
+        Public Property [Type](Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("Type", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("Type", value, a1, a2)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class Window
+        Private ReadOnly pioState As New StandInState()
+        Public Function Split(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Return Nothing
+        End Function
+    End Class
+
+    Partial Public Class Windows
+        Private ReadOnly pioState As New StandInState()
+        Public Function Forms(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Return Nothing
+        End Function
+    End Class
+
+    Partial Public Class Workbook
+        Private ReadOnly pioState As New StandInState()
+        Public Property Final(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("Final", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("Final", value, a1, a2)
+            End Set
+        End Property
+        Public Function HighlightChangesOptions(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Return Nothing
+        End Function
+        Public Property ListChangesOnNewSheet(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("ListChangesOnNewSheet", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("ListChangesOnNewSheet", value, a1, a2)
+            End Set
+        End Property
+        Public Property Model(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("Model", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("Model", value, a1, a2)
+            End Set
+        End Property
+        Public Property Signatures(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("Signatures", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("Signatures", value, a1, a2)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class Worksheet
+        Private ReadOnly pioState As New StandInState()
+        Public Property AutoFilter(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("AutoFilter", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("AutoFilter", value, a1, a2)
+            End Set
+        End Property
+        Public Property ConsolidationFunction(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("ConsolidationFunction", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("ConsolidationFunction", value, a1, a2)
+            End Set
+        End Property
+        Public Property ConsolidationOptions(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("ConsolidationOptions", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("ConsolidationOptions", value, a1, a2)
+            End Set
+        End Property
+        Public Property ConsolidationSources(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("ConsolidationSources", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("ConsolidationSources", value, a1, a2)
+            End Set
+        End Property
+        Public Property FilterMode(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("FilterMode", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("FilterMode", value, a1, a2)
+            End Set
+        End Property
+        Public Property HPageBreaks(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("HPageBreaks", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("HPageBreaks", value, a1, a2)
+            End Set
+        End Property
+        Public Property Outline(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("Outline", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("Outline", value, a1, a2)
+            End Set
+        End Property
+        Public Property Scenarios(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("Scenarios", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("Scenarios", value, a1, a2)
+            End Set
+        End Property
+        Public Property VPageBreaks(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("VPageBreaks", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("VPageBreaks", value, a1, a2)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class _Worksheet
+        Private ReadOnly pioState As New StandInState()
+        Public Property Outline(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
+            Get
+                Return pioState.GetValue("Outline", Nothing, a1, a2)
+            End Get
+            Set(ByVal value As Object)
+                pioState.SetValue("Outline", value, a1, a2)
+            End Set
+        End Property
+    End Class
+
+End Namespace

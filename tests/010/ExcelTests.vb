@@ -1,0 +1,82 @@
+' Part 010 (Excel 2016) through the example host's start: the component Manager created and driven
+' as the host drives it, the learner's work done on the stand-in Excel or the animation's variables.
+Imports TelbeFen.Mediaplus.Client.Plugin.Base.V1.Forms
+Imports Xl = Microsoft.Office.Interop.Excel
+
+Public Class ExcelTests
+
+    ''' <summary>AU4x8103 asks the learner to go to cell IX66000 of the second sheet.</summary>
+    Private Shared Function StartGoToCellUnit(run As ExcelRun, ParamArray nextUnits As String()) As Xl._Application
+        run.WritePracticeFile("Navigate.xlsx", "Sales", "Stock")
+        run.SetUnitStrings("AU4x8103", "File_SourceName_1", "Navigate.xlsx", "File_DestinationName_1", "Navigate.xlsx",
+                           "Html_Response_SRF", "Show the Stock sheet", "Html_Response_B", "Go to the last cell")
+        run.StartUnits({"4x8103"}.Concat(nextUnits).ToArray())
+        Return ExcelRun.Excel
+    End Function
+
+    <Fact>
+    Public Sub InteractiveUnit_GivesFullScoreOnlyForTheLearnersWork()
+        Using run As New ExcelRun()
+            Dim excel As Xl._Application = StartGoToCellUnit(run)
+            run.Manager.TestCurrentAU()
+            Assert.Equal(0, run.LastResult.Score)
+            Assert.Equal("Show the Stock sheet", run.LastResult.Message)
+
+            ' Graded, the exercise is closed: the learner starts it again and does the work.
+            run.Manager.StartAgain()
+            Dim stock As Xl.Worksheet = CType(excel.ActiveWorkbook.Sheets("Stock"), Xl.Worksheet)
+            stock.Activate()
+            stock.Cells(66000, 258).Select()
+            run.Manager.TestCurrentAU()
+            Assert.Equal(100, run.LastResult.Score)
+            Assert.Equal("Well done", run.LastResult.Message)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Navigation_GoesToTheNextUnit_StartsAgain_AndQuitsOnlyWhenExcelIsNotBusy()
+        Using run As New ExcelRun()
+            SetAnimationUnit(run, "4x888001")
+            Dim excel As Xl._Application = StartGoToCellUnit(run, "4x888001")
+            run.Manager.StartAgain()
+            Assert.Equal(2, Split(run.Output.ToString(), "AU 4x8103 InitComplete: Ok").Length - 1)
+
+            excel.Ready = False
+            Assert.False(run.Manager.Quit())
+            Assert.Contains("Message [] Excel is busy", run.Output.ToString())
+            excel.Ready = True
+
+            run.Manager.GoToNextAU()
+            Assert.Equal("4x888001", run.Manager.CurrentAU.Id)
+            Assert.Contains("AU 4x888001 InitComplete: Ok", run.Output.ToString())
+            Assert.True(run.Manager.Quit())
+        End Using
+    End Sub
+
+    ''' <summary>AU4x888001 grades the animation's Bravo variable.</summary>
+    Private Shared Sub SetAnimationUnit(run As ExcelRun, unit As String)
+        Directory.CreateDirectory(Path.Combine(run.AnimationFolder, unit))
+        File.WriteAllText(Path.Combine(run.AnimationFolder, unit, "index.html"), "<html></html>")
+        run.SetUnitStrings("AU" & unit, "Var_AnimComp_Reference", unit, "HtmlContainer_FileName", "index.html", "Title", "Excel")
+    End Sub
+
+    <Fact>
+    Public Sub HtmlUnit_IsGradedFromTheAnimationsVariables()
+        Using run As New ExcelRun()
+            SetAnimationUnit(run, "4x888001")
+            run.SetStrings("Component", "Html_WellDone_AnimComp", "Bravo!", "Html_Response_A_AnimComp", "Not yet")
+            run.StartUnits("4x888001")
+            HtmlContainerManager.Open.InvokeMember("flash", "SetVariable", "Bravo", "false")
+            run.Manager.TestCurrentAU()
+            Assert.Equal(0, run.LastResult.Score)
+            Assert.Equal("Not yet", run.LastResult.Message)
+
+            run.Manager.StartAgain()
+            HtmlContainerManager.Open.InvokeMember("flash", "SetVariable", "Bravo", "true")
+            run.Manager.TestCurrentAU()
+            Assert.Equal(100, run.LastResult.Score)
+            Assert.Equal("Bravo!", run.LastResult.Message)
+        End Using
+    End Sub
+
+End Class

@@ -63,13 +63,13 @@ Friend Class AU3x6101
             ' application valid, then application started. A failed check leaves the working
             ' folder and recent lists untouched.
             Dim myReadyState As AssignedUnit.ReadyState = My.Component.PreInit.IsValidApplication(Resources)
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return myReadyState
             End If
 
             myReadyState = My.Component.PreInit.IsApplicationStarted(Resources)
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return myReadyState
             End If
@@ -171,7 +171,7 @@ Friend Class AU3x6101
             ' PreTest stops here if hasAppWord does not report Ready, before any attempt to
             ' attach to Word.
             Dim myReadyState As AssignedUnit.ReadyState = My.Component.PreTest.hasAppWord(Resources)
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return myReadyState
             End If
@@ -183,7 +183,7 @@ Friend Class AU3x6101
 
             If My.Component.ApplicationManager.Application IsNot Nothing Then
                 myReadyState = My.Component.PreTest.CommonTasks(Resources, True)
-                If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                     Return myReadyState
                 End If
@@ -237,7 +237,7 @@ Friend Class AU3x6101
                 ' Folder cleanup runs only after the processes are gone. A non-Ready result is
                 ' returned as is, and the start-screen setting is then not restored.
                 Dim myReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Me.Paths(Resources), Resources)
-                If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                     Return myReadyState
                 End If
@@ -253,10 +253,10 @@ Friend Class AU3x6101
             ' shutting Word down. This path returns without restoring the start-screen
             ' setting.
             Dim myReadyState2 As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Resources, True)
-            If myReadyState2.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
-                If myReadyState2.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Error Then
+            If myReadyState2.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If myReadyState2.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim myReadyState3 As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Me.Paths(Resources), Resources)
-                    If myReadyState3.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                    If myReadyState3.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                         Return myReadyState3
                     End If
@@ -283,13 +283,13 @@ Friend Class AU3x6101
             My.Component.TestComplete.CloseWorkingFile(Resources, 1)
             My.Component.TestComplete.CloseNewFiles()
             Dim myReadyState4 As AssignedUnit.ReadyState = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If myReadyState4.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState4.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return myReadyState4
             End If
 
             Dim myReadyState5 As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Me.Paths(Resources), Resources)
-            If myReadyState5.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState5.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return myReadyState5
             End If

@@ -67,7 +67,7 @@ Friend Class AU3x6205
             ' Returns before anything on disk is touched, so an invalid application leaves the
             ' working folder and user settings as they were.
             tmpReadyState = My.Component.PreInit.IsValidApplication(Resources)
-            If tmpReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If tmpReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return tmpReadyState
             End If
@@ -167,7 +167,7 @@ Friend Class AU3x6205
             documentManager.ParagraphsCount = document.Paragraphs.Count
             ' Captured once here. PreTest fails the theme check if the trainee has changed the
             ' theme since this point.
-            initThemeProperties = officeTheme.Item(document.DocumentTheme)
+            initThemeProperties = officeTheme.getPropertiesTheme(document.DocumentTheme)
 
             commonTasks.PageScroll(3)
 
@@ -204,28 +204,28 @@ Friend Class AU3x6205
             ' returned Success. The first non-Success state is returned as is, so the trainee
             ' sees only the first problem found.
             tmpReadyState = My.Component.PreTest.CommonTasks(Resources, False)
-            If tmpReadyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If tmpReadyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 My.Component.ApplicationManager.Activate()
 
                 ' Locates the working copy by the same path Init opened, so the checks operate
                 ' on that file and not on another open document.
                 tmpReadyState = My.Component.PreTest.GetDocument(Resources, document, Me.Paths.WorkingFile(resources, Resources.GetStringValue("File_DestinationName_1")), Me.Paths)
-                If tmpReadyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Success Then
+                If tmpReadyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     tmpReadyState = My.Component.PreTest.IsDocumentActive(resources, document)
-                    If tmpReadyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Success Then
+                    If tmpReadyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         tmpReadyState = My.Component.PreTest.ViewIncorrect(Resources)
-                        If tmpReadyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Success Then
+                        If tmpReadyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                             ' Fails if the trainee has removed any of these bookmarks.
                             ' InitComplete depends on t01 being present.
                             tmpReadyState = My.Component.PreTest.BookmarkExists(Resources, document, "e01", "s01", "t01")
-                            If tmpReadyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Success Then
+                            If tmpReadyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                                 tmpReadyState = My.Component.PreTest.IsNumberparagraphOK(Resources, document, documentManager)
-                                If tmpReadyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Success Then
+                                If tmpReadyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                                     ' Needs initThemeProperties from InitComplete.
                                     tmpReadyState = My.Component.PreTest.isCorrectTheme(Resources, initThemeProperties, document.DocumentTheme)
-                                    If tmpReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Success Then
+                                    If tmpReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                                         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                                         Return tmpReadyState
                                     End If
@@ -284,7 +284,7 @@ Friend Class AU3x6205
             ' working folders closed, then final tasks. Any step that does not succeed stops
             ' the sequence and returns its state.
             tmpReadyState = My.Component.TestComplete.CommonTasks(Resources, False)
-            If tmpReadyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If tmpReadyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' Restored while the working file is still open, just before it is closed.
                 My.Component.TestComplete.RestoreParamDocument(userParameters)
@@ -292,16 +292,16 @@ Friend Class AU3x6205
 
                 tmpReadyState = My.Component.TestComplete.CloseOtherFiles(Resources)
 
-                If tmpReadyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Success Then
+                If tmpReadyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     ' Restored only after the other files closed successfully. An earlier
                     ' non-Success return leaves the trainee's settings unrestored.
                     My.Component.TestComplete.RestoreUserParameters(userParameters)
 
                     tmpReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Resources), Me.Paths(Resources), Resources)
-                    If tmpReadyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Success Then
+                    If tmpReadyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                         tmpReadyState = My.Component.TestComplete.FinalTasks(Resources)
-                        If tmpReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Success Then
+                        If tmpReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                             Return tmpReadyState
                         End If
@@ -317,13 +317,13 @@ Friend Class AU3x6205
             Else
                 ' Only a Failure state still closes the files in the working folders. Any
                 ' other non-Success state returns without closing anything.
-                If tmpReadyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Failure Then
+                If tmpReadyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim closeReadyState As Base.AssignedUnit.ReadyState
 
                     closeReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Resources), Me.Paths(Resources), Resources)
                     ' A failed close takes precedence over the original Failure state, which
                     ' is then not returned.
-                    If closeReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Success Then
+                    If closeReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return closeReadyState
                     End If

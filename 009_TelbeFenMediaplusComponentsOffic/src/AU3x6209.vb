@@ -61,7 +61,7 @@ Class AU3x6209
            Try
                'Vérifications avant lancement pré-initialisation
                currentResourceState = My.Component.PreInit.IsValidApplication(Me.Resources)
-               If currentResourceState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.AssignedUnitStateIsReady Then
+               If currentResourceState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                    Return currentResourceState
                End If
@@ -161,7 +161,7 @@ Class AU3x6209
            Try
                'Vérifie les paramètres généraux 
                readyState = My.Component.PreTest.CommonTasks(Resources, False)
-               If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.AssignedUnitStateIsReady Then
+               If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                    Return readyState
                End If
@@ -170,7 +170,7 @@ Class AU3x6209
                My.Component.ApplicationManager.Activate()
 
                readyState = My.Component.PreTest.GetDocument(Resources, document, Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Paths)
-               If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.AssignedUnitStateIsReady Then
+               If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                    Return readyState
                End If
@@ -178,13 +178,13 @@ Class AU3x6209
                ' The checks run in this order and the first state that is not ready is returned,
                ' so later checks run only once earlier ones pass.
                readyState = My.Component.PreTest.IsDocumentActive(Resources, document)
-               If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.AssignedUnitStateIsReady Then
+               If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                    Return readyState
                End If
 
                readyState = My.Component.PreTest.ViewIncorrect(Me.Resources)
-               If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.AssignedUnitStateIsReady Then
+               If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                    Return readyState
                End If
@@ -192,13 +192,13 @@ Class AU3x6209
                ' All four bookmarks must be present in the learner's document or the pre-test
                ' stops here.
                readyState = My.Component.PreTest.BookmarkExists(Me.Resources, Me.document, New String() {"e01", "s01", "s02", "t01"})
-               If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.AssignedUnitStateIsReady Then
+               If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                    Return readyState
                End If
 
                readyState = My.Component.PreTest.IsNumberparagraphOK(Me.Resources, document, Me.documentManager)
-               If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.AssignedUnitStateIsReady Then
+               If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                    Return readyState
                End If
@@ -229,18 +229,18 @@ Class AU3x6209
                Dim readystate As AssignedUnit.ReadyState
                'Vérifie les paramètres généraux 
                readystate = My.Component.TestComplete.CommonTasks(Me.Resources, False)
-               If readystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.AssignedUnitStateIsReady Then
+               If readystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                    ' An empty result still closes the files in the working folders before
                    ' returning, so nothing stays open; any other state that is not ready is
                    ' returned with the files left as they are.
-                   If readystate.ReadyState = AssignedUnit.ReadyState.EnuReadyState.AssignedUnitStateIsEmpty Then
+                   If readystate.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
 
                        Dim closeState As AssignedUnit.ReadyState
                        closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Me.Resources, False), Me.Resources)
 
                        ' A failed close is reported in place of the empty state.
-                       If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.AssignedUnitStateIsReady Then
+                       If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                            Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                            Return closeState
                        End If
@@ -265,7 +265,7 @@ Class AU3x6209
 
                ' The document settings are restored and the working file is closed before the
                ' other documents are closed.
-               If readystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.AssignedUnitStateIsReady Then
+               If readystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                    Return readystate
                End If
@@ -276,13 +276,13 @@ Class AU3x6209
                'Fermer les fichiers 
                readystate = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Me.Resources, False), Me.Resources)
                ' The user parameters are restored before the last sweep of the working folders.
-               If readystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.AssignedUnitStateIsReady Then
+               If readystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                    Return readystate
                End If
 
                readystate = My.Component.TestComplete.FinalTasks(Resources)
-               If readystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.AssignedUnitStateIsReady Then
+               If readystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                    Return readystate
                End If

@@ -7,7 +7,7 @@ Imports TelbeFen.Mediaplus.Components.Office.V2013.Word.Component
 
 Class AU3x6220
 
-    Inherits Client.Plugin.Base.AssignedUnitModel
+    Inherits AssignedUnitModel
 
     ''' <summary>
     ''' Each phase has its own number, so a logged error shows which phase failed. It is set
@@ -56,7 +56,7 @@ Class AU3x6220
             ' Runs before anything is touched. If the application is not valid, this returns
             ' early, so the working folder is not emptied and userParameters stays Nothing.
             objReadyState = My.Component.PreInit.IsValidApplication(Resources)
-            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Success Then
+            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return objReadyState
             End If
@@ -216,7 +216,7 @@ Class AU3x6220
 
         Try
             objReadyState = My.Component.PreTest.CommonTasks(Resources, False)
-            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Success Then
+            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return objReadyState
             End If
@@ -227,25 +227,25 @@ Class AU3x6220
             ' Each check returns the first non-Success state, and later checks are not run.
             ' The order therefore decides which message the learner sees.
             objReadyState = My.Component.PreTest.GetDocument(Resources, document, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Success Then
+            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return objReadyState
             End If
 
             objReadyState = My.Component.PreTest.IsDocumentActive(Resources, document)
-            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Success Then
+            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return objReadyState
             End If
 
             objReadyState = My.Component.PreTest.ViewIncorrect(Resources)
-            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Success Then
+            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return objReadyState
             End If
 
             objReadyState = My.Component.PreTest.BookmarkExists(Resources, document, "e01")
-            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Success Then
+            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Return objReadyState
             End If
 
@@ -317,7 +317,7 @@ Class AU3x6220
                     TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
                     ' Success means the check ran, not that the answer is right; the grade is
                     ' carried by result.Score.
-                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Success)
+                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok)
 
 
                 ElseIf objHeaderFooter.PageNumbers.Count = 0 Then
@@ -327,7 +327,7 @@ Class AU3x6220
                     result.Message = Resources.GetStringValue("Html_Response_A")
 
                     TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Success)
+                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok)
 
                 ElseIf objHeaderFooter.Range.Text.ToLower.IndexOf(Resources.GetStringValue("Var_TextFooter").ToLower) = -1 Then
 
@@ -336,7 +336,7 @@ Class AU3x6220
                     result.Message = Resources.GetStringValue("Html_Response_B")
 
                     TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Success)
+                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok)
 
                 End If
 
@@ -367,7 +367,7 @@ Class AU3x6220
                     result.Message = Resources.GetStringValue("Html_Response_D")
 
                     TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
-                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Success)
+                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok)
 
                 End If
 
@@ -379,7 +379,7 @@ Class AU3x6220
                     result.Message = Resources.GetStringValue("Html_Response_C")
 
                     TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Success)
+                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok)
 
                 End If
 
@@ -415,7 +415,7 @@ Class AU3x6220
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString, "Test")
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Success)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok)
 
     End Function
 
@@ -438,13 +438,13 @@ Class AU3x6220
         Try
 
             objReadyState = My.Component.TestComplete.CommonTasks(Resources, False)
-            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Success Then
+            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
 
                 ' Only a Failed state closes the exercise files before returning. Other
                 ' non-Success states are returned without closing anything.
-                If objReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Failed Then
-                    Dim _objReadyState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TestNumberPath(Resources, False), Resources)
-                    If _objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Success Then
+                If objReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ko Then
+                    Dim _objReadyState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFolder(Resources, False), Resources)
+                    If _objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return _objReadyState
                     End If
@@ -464,7 +464,7 @@ Class AU3x6220
 
             ' Close all other documents
             objReadyState = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Success Then
+            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return objReadyState
             End If
@@ -474,15 +474,15 @@ Class AU3x6220
 
             ' The working folder and the test folder are closed last, after the user
             ' parameters have been restored.
-            objReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TestNumberPath(Resources, False), Resources)
-            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Success Then
+            objReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFolder(Resources, False), Resources)
+            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return objReadyState
             End If
 
             ' Run the final tasks
             objReadyState = My.Component.TestComplete.FinalTasks(Resources)
-            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Success Then
+            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return objReadyState
             End If

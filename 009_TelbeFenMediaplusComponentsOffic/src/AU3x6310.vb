@@ -147,7 +147,7 @@ Friend Class AU3x6310
             Dim MyPreInit As ReadyState = My.Component.PreInit.IsValidApplication(Resources)
 
             'test si l'initialisation avant ouverture 
-            If MyPreInit.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If MyPreInit.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return MyPreInit
             End If
@@ -283,7 +283,7 @@ Friend Class AU3x6310
 
             'Effectue les taches communes
             state = My.Component.PreTest.CommonTasks(Resources, False)
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
@@ -293,34 +293,34 @@ Friend Class AU3x6310
 
             'Récupère le document à traiter
             state = My.Component.PreTest.GetDocument(Resources, document, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
             'Vérifie si le document est actif
             state = My.Component.PreTest.IsDocumentActive(Resources, document)
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
             'Vérifie si la vue est correcte
             state = My.Component.PreTest.ViewIncorrect(Resources)
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
             'Vérification de la présence des signets
             state = My.Component.PreTest.BookmarkExists(Resources, document, "e01", "s01", "s02")
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
             state = My.Component.PreTest.IsNumberparagraphOK(Resources, document, documentManager)
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
@@ -360,12 +360,12 @@ Friend Class AU3x6310
 
             'Effectue les tâches communes à tous les AU Word
             Dim state As ReadyState = My.Component.TestComplete.CommonTasks(Resources, False)
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' Only NotReady triggers closing the files in the working folders before
                 ' returning; other states are returned directly.
-                If state.ReadyState = ReadyState.EnuReadyState.NotReady Then
+                If state.ReadyState = ReadyState.EnuReadyState.Ko Then
                     closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
-                    If closeState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+                    If closeState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return closeState
                     End If
@@ -382,7 +382,7 @@ Friend Class AU3x6310
             'ferme tous les autres fichiers document
             state = My.Component.TestComplete.CloseOtherFiles(Resources)
 
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return state
             End If
@@ -394,7 +394,7 @@ Friend Class AU3x6310
 
             'vérifie que les seuls fichiers document ouverts se trouvent dans le dossier de travail
             state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return state
             End If
@@ -404,7 +404,7 @@ Friend Class AU3x6310
 
             'effectue les taches de fin du point de controle
             state = My.Component.TestComplete.FinalTasks(Resources)
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return state
             End If

@@ -117,13 +117,13 @@ Friend Class AU3x6510
                 oFolderInfosList.DestinationFolder = Paths.WorkingFolder(Resources)
 
                 ' copie du fichier support
-                oFileInfos = New FileInfos(DirectCast(Resources, ResourceManager).GetStringValue("File_SourceName_1"), DirectCast(Resources, ResourceManager).GetStringValue("File_DestinationName_1"))
+                oFileInfos = New FileInfos(DirectCast(Resources, V1.ResourceManager).GetStringValue("File_SourceName_1"), DirectCast(Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
                 oFolderInfosList.FileInfosList.Add(oFileInfos)
 
                 FileSystem.FileCopy(oFolderInfosList)
 
                 ' ouvre le fichier modèle
-                document = My.Component.ApplicationManager.Application.Documents.Open(Paths.WorkingFile(Resources, DirectCast(Resources, ResourceManager).GetStringValue("File_DestinationName_1")))
+                document = My.Component.ApplicationManager.Application.Documents.Open(Paths.WorkingFile(Resources, DirectCast(Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1")))
                 ' active le document
                 document.Activate()
 
@@ -180,7 +180,7 @@ Friend Class AU3x6510
             My.Component.ApplicationManager.Activate()
 
             ' récupère le document WORD
-            oReadyState = My.Component.PreTest.GetDocument(Resources, document, Paths.WorkingFile(Resources, DirectCast(Resources, ResourceManager).GetStringValue("File_DestinationName_1")), Paths)
+            oReadyState = My.Component.PreTest.GetDocument(Resources, document, Paths.WorkingFile(Resources, DirectCast(Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1")), Paths)
             If oReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' trace
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
@@ -247,7 +247,7 @@ Friend Class AU3x6510
             oReadyState = My.Component.TestComplete.CommonTasks(Resources, False)
             If oReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' ferme les fichiers ouverts dans les dossiers Jalralor
-                If oReadyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.EndWithError Then
+                If oReadyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     ' This cleanup runs only on EndWithError; other states that are not Ok return
                     ' without closing files. If the cleanup itself fails, its state is returned in
                     ' place of the original one.
@@ -322,7 +322,7 @@ Friend Class AU3x6510
     ''' Returns Ok when the document holds at least one table, otherwise a restart state with its
     ''' warning message.
     ''' </summary>
-    Private Function isTableOk510(ByVal resources As ResourceManager, ByVal document As W.Document) As Base.AssignedUnit.ReadyState
+    Private Function isTableOk510(ByVal resources As V1.ResourceManager, ByVal document As W.Document) As Base.AssignedUnit.ReadyState
         Dim messageBoxContent As MessageBoxContent = New MessageBoxContent
 
         ' trace
@@ -336,8 +336,8 @@ Friend Class AU3x6510
                 With messageBoxContent
                     .Message = resources.GetStringValue("General_Message_D")
                     .Title = resources.GetStringValue("MessageBox_Title_Warning")
-                    .Buttons = Windows.Forms.MessageBoxButtons.OK
-                    .Icon = Windows.Forms.MessageBoxIcon.Exclamation
+                    .Buttons = System.Windows.Forms.MessageBoxButtons.OK
+                    .Icon = System.Windows.Forms.MessageBoxIcon.Exclamation
                 End With
                 ' trace
                 TraceHelp.FinTrace(Me.GetType().ToString, "isTableOk510", "ShowDialogAndStartAgain")

@@ -68,7 +68,7 @@ Friend Class AU3x6608
 
 #Region "Methodes"
     Public Overrides Function PreInit() As AssignedUnit.ReadyState
-        DebutTrace([GetType].ToString, "PreInit")
+        TraceHelp.DebutTrace([GetType].ToString, "PreInit")
 
         ' A WindowsApplicationException is rethrown unchanged so it keeps its own error
         ' number. Any other exception is wrapped with AU3x6608_PreInit_Error.
@@ -77,8 +77,8 @@ Friend Class AU3x6608
             oInitStatus = My.Component.PreInit.IsValidApplication(Me.Resources)
 
             ' When the application is not valid, nothing is emptied or saved.
-            If oInitStatus.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
-                FinTrace([GetType].ToString, "PreInit")
+            If oInitStatus.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace([GetType].ToString, "PreInit")
                 Return oInitStatus
             End If
 
@@ -92,17 +92,17 @@ Friend Class AU3x6608
             userParameters = My.Component.PreInit.SaveUserParameters(Resources)
 
         Catch poCustomEx As WindowsApplicationException
-            FinTrace([GetType].ToString, "PreInit")
+            TraceHelp.FinTrace([GetType].ToString, "PreInit")
             Throw
         Catch poEx As Exception
             Dim poCustEx As WindowsApplicationException
             poCustEx = New WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase de pré - initialisation de la classe : ", [GetType].ToString), poEx)
             poCustEx.ErrorNumber = CType(enuExceptionNumber.AU3x6608_PreInit_Error, Integer)
             Trace.TraceError(String.Concat("Error : ", poCustEx.ToString()))
-            FinTrace([GetType].ToString, "PreInit")
+            TraceHelp.FinTrace([GetType].ToString, "PreInit")
             Throw poCustEx
         End Try
-        FinTrace([GetType].ToString, "PreInit")
+        TraceHelp.FinTrace([GetType].ToString, "PreInit")
         Return MyBase.PreInit()
     End Function
 
@@ -111,7 +111,7 @@ Friend Class AU3x6608
     ''' source stays unchanged.
     ''' </summary>
     Public Overrides Function Init() As AssignedUnit.ReadyState
-        DebutTrace([GetType].ToString, "Init")
+        TraceHelp.DebutTrace([GetType].ToString, "Init")
 
         Dim oFolderInfo As FolderInfos
         Dim loFileInfos As FileInfos
@@ -152,14 +152,14 @@ Friend Class AU3x6608
             My.Component.Init.FinalTasks(Resources, Paths)
 
         Catch poCustomEx As WindowsApplicationException
-            FinTrace([GetType].ToString, "Init")
+            TraceHelp.FinTrace([GetType].ToString, "Init")
             Throw
         Catch poEx As Exception
             Dim poCustEx As WindowsApplicationException
             poCustEx = New WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase d'initialisation de la classe : ", [GetType].ToString), poEx)
             poCustEx.ErrorNumber = CType(enuExceptionNumber.AU3x6608_Init_Error, Integer)
             Trace.TraceError(String.Concat("Error : ", poCustEx.ToString()))
-            FinTrace([GetType].ToString, "Init")
+            TraceHelp.FinTrace([GetType].ToString, "Init")
             Throw poCustEx
         Finally
             ' Cleared on every exit path, including when an exception is thrown.
@@ -167,12 +167,12 @@ Friend Class AU3x6608
             loFileInfos = Nothing
         End Try
 
-        FinTrace([GetType].ToString, "Init")
+        TraceHelp.FinTrace([GetType].ToString, "Init")
         Return MyBase.Init()
     End Function
 
     Public Overrides Function InitComplete() As AssignedUnit.ReadyState
-        DebutTrace([GetType].ToString, "InitComplete")
+        TraceHelp.DebutTrace([GetType].ToString, "InitComplete")
 
         ' These settings act on the active window and document, so they depend on Init having
         ' activated the working document.
@@ -183,17 +183,17 @@ Friend Class AU3x6608
             ApplicationManager.Application.ActiveDocument.ShowSpellingErrors = False
             ApplicationManager.Application.ActiveDocument.ShowGrammaticalErrors = False
         Catch poCustomEx As WindowsApplicationException
-            FinTrace([GetType].ToString, "InitComplete")
+            TraceHelp.FinTrace([GetType].ToString, "InitComplete")
             Throw
         Catch poEx As Exception
             Dim poCustEx As WindowsApplicationException
             poCustEx = New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & [GetType].ToString, poEx)
             poCustEx.ErrorNumber = CType(enuExceptionNumber.AU3x6608_InitComplete_Error, Integer)
             Trace.TraceError("Error : " & poCustEx.ToString())
-            FinTrace([GetType].ToString, "InitComplete")
+            TraceHelp.FinTrace([GetType].ToString, "InitComplete")
             Throw poCustEx
         End Try
-        FinTrace([GetType].ToString, "InitComplete")
+        TraceHelp.FinTrace([GetType].ToString, "InitComplete")
         Return MyBase.InitComplete()
     End Function
 
@@ -203,12 +203,12 @@ Friend Class AU3x6608
     ''' activity, view, bookmarks and picture can be checked.
     ''' </summary>
     Public Overrides Function PreTest() As AssignedUnit.ReadyState
-        DebutTrace([GetType].ToString, "PreTest")
+        TraceHelp.DebutTrace([GetType].ToString, "PreTest")
         Try
             Dim oInitStatus As AssignedUnit.ReadyState
             oInitStatus = My.Component.PreTest.CommonTasks(Resources)
-            If oInitStatus.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
-                FinTrace([GetType].ToString, "PreTest")
+            If oInitStatus.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace([GetType].ToString, "PreTest")
                 Return oInitStatus
             End If
 
@@ -216,50 +216,50 @@ Friend Class AU3x6608
             ApplicationManager.Activate()
             'Ouverture du document
             oInitStatus = My.Component.PreTest.GetDocument(Resources, Me.document, Paths.WorkingFile(Resources, CType(Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1")), Paths)
-            If oInitStatus.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
-                FinTrace([GetType].ToString, "PreTest")
+            If oInitStatus.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace([GetType].ToString, "PreTest")
                 Return oInitStatus
             End If
             'Activation du document
             oInitStatus = My.Component.PreTest.IsDocumentActive(Resources, Me.document)
-            If oInitStatus.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
-                FinTrace([GetType].ToString, "PreTest")
+            If oInitStatus.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace([GetType].ToString, "PreTest")
                 Return oInitStatus
             End If
 
             'Vue correcte
             oInitStatus = My.Component.PreTest.ViewIncorrect(Resources)
-            If oInitStatus.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
-                FinTrace([GetType].ToString, "PreTest")
+            If oInitStatus.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace([GetType].ToString, "PreTest")
                 Return oInitStatus
             End If
 
             'Vérifie la présence des bookmarks
             oInitStatus = My.Component.PreTest.BookmarkExists(Resources, Me.document, "e01", "s01")
-            If oInitStatus.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
-                FinTrace([GetType].ToString, "PreTest")
+            If oInitStatus.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace([GetType].ToString, "PreTest")
                 Return oInitStatus
             End If
 
             'Vérifie le pré-test - distinction 6.06.08. 
             oInitStatus = isPreTest608Ok(document)
-            If oInitStatus.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
-                FinTrace([GetType].ToString, "PreTest")
+            If oInitStatus.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace([GetType].ToString, "PreTest")
                 Return oInitStatus
             End If
 
         Catch poCustomEx As WindowsApplicationException
-            FinTrace([GetType].ToString, "PreTest")
+            TraceHelp.FinTrace([GetType].ToString, "PreTest")
             Throw
         Catch poEx As Exception
             Dim poCustEx As WindowsApplicationException
             poCustEx = New WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase de pré-test de la classe : ", [GetType].ToString), poEx)
             poCustEx.ErrorNumber = CType(enuExceptionNumber.AU3x6608_PreTest_Error, Integer)
             Trace.TraceError(String.Concat("Error : ", poCustEx.ToString()))
-            FinTrace([GetType].ToString, "PreTest")
+            TraceHelp.FinTrace([GetType].ToString, "PreTest")
             Throw poCustEx
         End Try
-        FinTrace([GetType].ToString, "PreTest")
+        TraceHelp.FinTrace([GetType].ToString, "PreTest")
         Return MyBase.PreTest()
 
     End Function
@@ -267,23 +267,23 @@ Friend Class AU3x6608
 
 #Region "TestComplete"
     Public Overrides Function TestComplete() As AssignedUnit.ReadyState
-        DebutTrace([GetType].ToString, "TestComplete")
+        TraceHelp.DebutTrace([GetType].ToString, "TestComplete")
         Try
             Dim oState As AssignedUnit.ReadyState
             oState = My.Component.TestComplete.CommonTasks(Resources)
             ' Only a NotReady state also closes the files in the working and user data
             ' folders. If that closing fails, its state is returned instead of the original
             ' one.
-            If oState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
-                If oState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.NotReady Then
+            If oState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If oState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim oRes As AssignedUnit.ReadyState
-                    oRes = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.UserDataPathBasic(Resources), Resources)
-                    If oRes.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
-                        FinTrace([GetType].ToString, "TestComplete")
+                    oRes = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFolder(Resources), Resources)
+                    If oRes.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        TraceHelp.FinTrace([GetType].ToString, "TestComplete")
                         Return oRes
                     End If
                 End If
-                FinTrace([GetType].ToString, "TestComplete")
+                TraceHelp.FinTrace([GetType].ToString, "TestComplete")
                 Return oState
             End If
 
@@ -293,8 +293,8 @@ Friend Class AU3x6608
             My.Component.TestComplete.CloseWorkingFile(Resources)
 
             oState = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If oState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
-                FinTrace([GetType].ToString, "TestComplete")
+            If oState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace([GetType].ToString, "TestComplete")
                 Return oState
             End If
 
@@ -302,31 +302,31 @@ Friend Class AU3x6608
             My.Component.TestComplete.RestoreUserParameters(userParameters)
 
             'Fermeture de tous les fichiers dans les dossiers Jalralor
-            oState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.UserDataPathBasic(Resources), Resources)
-            If oState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
-                FinTrace([GetType].ToString, "TestComplete")
+            oState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFolder(Resources), Resources)
+            If oState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace([GetType].ToString, "TestComplete")
                 Return oState
             End If
 
             'Vérification des fichiers et des sous - dossiers dans le dossier de travail
             oState = My.Component.TestComplete.FinalTasks(Resources)
-            If oState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
-                FinTrace([GetType].ToString, "TestComplete")
+            If oState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace([GetType].ToString, "TestComplete")
                 Return oState
             End If
 
         Catch poCustomEx As WindowsApplicationException
-            FinTrace([GetType].ToString, "TestComplete")
+            TraceHelp.FinTrace([GetType].ToString, "TestComplete")
             Throw
         Catch poEx As Exception
             Dim poCustEx As WindowsApplicationException
             poCustEx = New WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase du testcomplete de la classe : ", [GetType].ToString), poEx)
             poCustEx.ErrorNumber = CType(enuExceptionNumber.AU3x6608_TestComplete_Error, Integer)
             Trace.TraceError(String.Concat("Error : ", poCustEx.ToString()))
-            FinTrace([GetType].ToString, "TestComplete")
+            TraceHelp.FinTrace([GetType].ToString, "TestComplete")
             Throw poCustEx
         End Try
-        FinTrace([GetType].ToString, "TestComplete")
+        TraceHelp.FinTrace([GetType].ToString, "TestComplete")
         Return MyBase.TestComplete()
     End Function
 #End Region
@@ -339,7 +339,7 @@ Friend Class AU3x6608
     Private Function isCorrectStyle(ByVal Shape As Object) As Boolean
 
         Dim bRes As Boolean = True
-        DebutTrace([GetType].ToString, "isCorrectStyle")
+        TraceHelp.DebutTrace([GetType].ToString, "isCorrectStyle")
         Try
             If TypeOf Shape Is Microsoft.Office.Interop.Word.Shape Then
                 With CType(Shape, Microsoft.Office.Interop.Word.Shape).Line
@@ -388,7 +388,7 @@ Friend Class AU3x6608
 
                 End With
 
-                FinTrace([GetType].ToString, "isCorrectStyle", "Retour : " & bRes.ToString)
+                TraceHelp.FinTrace([GetType].ToString, "isCorrectStyle", "Retour : " & bRes.ToString)
                 Return bRes
             ElseIf TypeOf Shape Is Microsoft.Office.Interop.Word.InlineShape Then
                 ' The same checks as for a floating Shape, applied to an InlineShape, which
@@ -440,17 +440,17 @@ Friend Class AU3x6608
 
             End If
 
-            FinTrace([GetType].ToString, "isCorrectStyle", "Retour : " & bRes.ToString)
+            TraceHelp.FinTrace([GetType].ToString, "isCorrectStyle", "Retour : " & bRes.ToString)
             Return bRes
         Catch poCustomEx As WindowsApplicationException
-            FinTrace([GetType].ToString, "isCorrectStyle")
+            TraceHelp.FinTrace([GetType].ToString, "isCorrectStyle")
             Throw
         Catch poEx As Exception
             Dim poCustEx As WindowsApplicationException
             poCustEx = New WindowsApplicationException("Une erreur est survenue durant la vérification du style appliqué à une shape", poEx)
             poCustEx.ErrorNumber = CType(enuExceptionNumber.AU3x6608_isCorrectStyle_Error, Integer)
             Trace.TraceError("Error : " & poCustEx.ToString())
-            FinTrace([GetType].ToString, "isCorrectStyle", "False")
+            TraceHelp.FinTrace([GetType].ToString, "isCorrectStyle", "False")
             Return False
         End Try
 
@@ -464,7 +464,7 @@ Friend Class AU3x6608
     Private Function isPictureCrop(ByVal Shape As Object) As Boolean
 
         Dim bRes As Boolean = True
-        DebutTrace([GetType].ToString, "isPictureCrop")
+        TraceHelp.DebutTrace([GetType].ToString, "isPictureCrop")
         Try
 
             If TypeOf Shape Is Microsoft.Office.Interop.Word.Shape Then
@@ -474,7 +474,7 @@ Friend Class AU3x6608
                         bRes = False
                     End If
                 End With
-                FinTrace([GetType].ToString, "isPictureCrop", "Retour : " & bRes.ToString)
+                TraceHelp.FinTrace([GetType].ToString, "isPictureCrop", "Retour : " & bRes.ToString)
                 Return bRes
             ElseIf TypeOf Shape Is Microsoft.Office.Interop.Word.InlineShape Then
                 With CType(Shape, Microsoft.Office.Interop.Word.InlineShape).PictureFormat
@@ -484,22 +484,61 @@ Friend Class AU3x6608
                 End With
             End If
 
-            FinTrace([GetType].ToString, "isPictureCrop", "Retour : " & bRes.ToString)
+            TraceHelp.FinTrace([GetType].ToString, "isPictureCrop", "Retour : " & bRes.ToString)
             Return bRes
         Catch poCustomEx As WindowsApplicationException
-            FinTrace([GetType].ToString, "isPictureCrop")
+            TraceHelp.FinTrace([GetType].ToString, "isPictureCrop")
             Throw
         Catch poEx As Exception
             Dim poCustEx As WindowsApplicationException
             poCustEx = New WindowsApplicationException("Une erreur est survenue durant la vérification du rognage de l'image pour le point 607", poEx)
             poCustEx.ErrorNumber = CType(enuExceptionNumber.AU3x6608_isPictureCrop_Error, Integer)
             Trace.TraceError("Error : " & poCustEx.ToString())
-            FinTrace([GetType].ToString, "isPictureCrop", "True")
+            TraceHelp.FinTrace([GetType].ToString, "isPictureCrop", "True")
             Return True
         End Try
     End Function
 
 #End Region
 
+
+    ''' <summary>
+    ''' Pré-test du point 6.06.08 : l'image du document (première forme flottante, sinon première
+    ''' image en ligne) doit avoir le style attendu sans être rognée ; sinon avertissement et
+    ''' l'utilisateur reprend l'exercice.
+    ''' </summary>
+    Private Function isPreTest608Ok(ByVal document As Microsoft.Office.Interop.Word.Document) As AssignedUnit.ReadyState
+        TraceHelp.DebutTrace([GetType].ToString, "isPreTest608Ok")
+        Try
+            Dim picture As Object = Nothing
+            If document.Shapes.Count > 0 Then
+                picture = document.Shapes(1)
+            ElseIf document.InlineShapes.Count > 0 Then
+                picture = document.InlineShapes(1)
+            End If
+
+            If picture Is Nothing OrElse Not isCorrectStyle(picture) OrElse isPictureCrop(picture) Then
+                Dim message As New V1.Forms.MessageBoxContent
+                message.Message = Resources.GetStringValue("General_Message_D")
+                message.Title = Resources.GetStringValue("MessageBox_Title_Warning")
+                message.Buttons = System.Windows.Forms.MessageBoxButtons.OK
+                message.Icon = System.Windows.Forms.MessageBoxIcon.Warning
+                TraceHelp.FinTrace([GetType].ToString, "isPreTest608Ok", "ShowDialogAndStartAgain")
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, message)
+            End If
+
+            TraceHelp.FinTrace([GetType].ToString, "isPreTest608Ok", "Ok")
+            Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
+        Catch poCustomEx As WindowsApplicationException
+            TraceHelp.FinTrace([GetType].ToString, "isPreTest608Ok")
+            Throw
+        Catch poEx As Exception
+            Dim poCustEx As New WindowsApplicationException("Une erreur est survenue durant le pré-test du point 608", poEx)
+            poCustEx.ErrorNumber = CType(enuExceptionNumber.AU3x6608_isPreTest608Ok_Error, Integer)
+            Trace.TraceError("Error : " & poCustEx.ToString())
+            TraceHelp.FinTrace([GetType].ToString, "isPreTest608Ok")
+            Throw poCustEx
+        End Try
+    End Function
 
 End Class

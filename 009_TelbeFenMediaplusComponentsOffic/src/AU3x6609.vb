@@ -312,7 +312,7 @@ Partial Class AU3x6609
             'common tasks
             Dim rsTemp As ReadyState = My.Component.TestComplete.CommonTasks(Me.Resources, False)
             If Not rsTemp.ReadyState = ReadyState.EnuReadyState.Ok Then
-                If (rsTemp.ReadyState = ReadyState.EnuReadyState.Stop) Then
+                If (rsTemp.ReadyState = ReadyState.EnuReadyState.Ko) Then
                     ' If closing fails here, its own state is returned in place of the Stop
                     ' state.
                     Dim temp As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths(Me.Resources, False), Me.Resources)
@@ -415,6 +415,49 @@ Partial Class AU3x6609
         Catch ex As Exception
             Dim Wae As New WindowsApplicationException("Une erreur est survenue durant la vérification de la distance de l'habillage par rapport au texte", ex)
             Wae.ErrorNumber = enuExceptionNumber.AU3x6609_isCorrectDistance_Error
+            Trace.TraceError("Error : " & Wae.ToString())
+            Tools.TraceHelp.FinTrace(Me.GetType().ToString(), THIS_METHOD_NAME)
+            Throw Wae
+
+        End Try
+
+    End Function
+
+    ''' --------------------------------------------------------------------------------
+    ''' <summary>
+    ''' Pré-test du point 6.06.09 : l'image flottante du document doit être à la bonne distance du
+    ''' texte (isCorrectDistance) ; sinon avertissement et l'utilisateur reprend l'exercice.
+    ''' </summary>
+    ''' --------------------------------------------------------------------------------
+    Private Function isPreTest609Ok(ByVal document As Microsoft.Office.Interop.Word.Document) As ReadyState
+        Const THIS_METHOD_NAME As String = "isPreTest609Ok"
+
+        Tools.TraceHelp.DebutTrace(Me.GetType().ToString(), THIS_METHOD_NAME)
+
+        Try
+            Dim shape As Microsoft.Office.Interop.Word.Shape = Nothing
+            If document.Shapes.Count > 0 Then shape = document.Shapes(1)
+
+            If Not isCorrectDistance(shape) Then
+                Dim message As New Forms.MessageBoxContent
+                message.Message = Me.Resources.GetStringValue("General_Message_D")
+                message.Title = Me.Resources.GetStringValue("MessageBox_Title_Warning")
+                message.Buttons = System.Windows.Forms.MessageBoxButtons.OK
+                message.Icon = System.Windows.Forms.MessageBoxIcon.Warning
+                Tools.TraceHelp.FinTrace(Me.GetType().ToString(), THIS_METHOD_NAME, "ShowDialogAndStartAgain")
+                Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndStartAgain, message)
+            End If
+
+            Tools.TraceHelp.FinTrace(Me.GetType().ToString(), THIS_METHOD_NAME, "Ok")
+            Return New ReadyState(ReadyState.EnuReadyState.Ok)
+
+        Catch ex As WindowsApplicationException
+            Tools.TraceHelp.FinTrace(Me.GetType().ToString(), THIS_METHOD_NAME)
+            Throw
+
+        Catch ex As Exception
+            Dim Wae As New WindowsApplicationException("Une erreur est survenue durant le pré-test du point 609", ex)
+            Wae.ErrorNumber = enuExceptionNumber.AU3x6609_isPreTest609Ok_Error
             Trace.TraceError("Error : " & Wae.ToString())
             Tools.TraceHelp.FinTrace(Me.GetType().ToString(), THIS_METHOD_NAME)
             Throw Wae

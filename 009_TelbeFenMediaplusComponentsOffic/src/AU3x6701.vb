@@ -11,6 +11,13 @@ Imports TelbeFen.Mediaplus.Client.Plugin.Base.Component
 Friend Class AU3x6701
     Inherits AssignedUnitModel
 
+#Region "Enum OfficesApps"
+    ''' <summary>Fichiers de travail fermés par application Office : Word, un document.</summary>
+    Private Enum OfficesApps
+        Word = 1
+    End Enum
+#End Region
+
 #Region "Variables"
 
     'définition des numéros d'exception pour cette classe
@@ -95,7 +102,7 @@ Friend Class AU3x6701
             Dim resultPreInit As Plugin.Base.AssignedUnit.ReadyState = My.Component.PreInit.IsValidApplication(Me.Resources)
             ' When the application is not allowed, the working folder is left untouched and no
             ' user settings are saved.
-            If resultPreInit.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If resultPreInit.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return resultPreInit
             End If
@@ -199,7 +206,7 @@ Friend Class AU3x6701
             'Exécuter les tâches communes de vérification du fichier de production
             Dim result As Plugin.Base.AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks(Me.Resources)
 
-            If result.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
@@ -216,7 +223,7 @@ Friend Class AU3x6701
 
                 ' This runs only when the file is not open in Word. An open document is taken
                 ' as present, and the disk check is skipped.
-                If result.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                If result.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                     Return result
                 End If
@@ -225,9 +232,9 @@ Friend Class AU3x6701
 
 
             'Vérifier que le template est présent sur le disque (comparer avec lui-même)
-            result = My.Component.PreTest.hasTemplate(Me.Paths.BlankFolder(Me.Resources), Me.Resources.GetStringValue("File_DestinationName_2"), Me.Resources)
+            result = My.Component.PreTest.hasTemplate(Me.Paths.SourceFolder(Me.Resources), Me.Resources.GetStringValue("File_DestinationName_2"), Me.Resources)
             ' The template check runs whether or not the working document was open.
-            If result.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
@@ -320,7 +327,7 @@ Friend Class AU3x6701
                     Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
                     ' A failed check still returns Ready: the grade travels in result, and
                     ' ReadyState only tells the caller whether the unit can go on.
-                    Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                    Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
 
                 'Ouvrir le document (sauf s'il est déjà ouvert...)
@@ -335,7 +342,7 @@ Friend Class AU3x6701
                     result.Score = 0
                     result.Message = Me.Resources.GetStringValue("Html_Response_A")
                     Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                    Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                    Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
 
                 ' The entry text must equal Var_AutoTextName, ignoring case, either exactly or
@@ -349,7 +356,7 @@ Friend Class AU3x6701
                     result.Score = 0
                     result.Message = Me.Resources.GetStringValue("Html_Response_C")
                     Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                    Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                    Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
 
                 If bbEntry.Category.Name.ToLower <> Me.Resources.GetStringValue("Var_CategorieName").ToLower Then
@@ -357,7 +364,7 @@ Friend Class AU3x6701
                     result.Score = 0
                     result.Message = Me.Resources.GetStringValue("Html_Response_E")
                     Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_E")
-                    Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                    Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
 
                 'S'il y a une insertion automatique, il faut vérifier qu'elle est au format texte ou texte avec mise en page. Sinon => Erreur !
@@ -366,7 +373,7 @@ Friend Class AU3x6701
                     result.Score = 0
                     result.Message = Me.Resources.GetStringValue("Html_Response_B")
                     Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                    Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                    Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
 
                 'Si tout est correct
@@ -400,7 +407,7 @@ Friend Class AU3x6701
         End Try
 
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -458,20 +465,20 @@ Friend Class AU3x6701
             Dim ret As Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Me.Resources)
 
             'Vérifier que  tout est OK sinon sortir
-            If ret.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ret.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' Wait gets its own cleanup: files in the working and blank folders are
                 ' closed. A failed close result takes precedence; otherwise the original Wait
                 ' is returned. Any other non-Ready state is returned with no cleanup and no
                 ' parameter restore.
-                If ret.ReadyState = Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Wait Then
+                If ret.ReadyState = Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
 
                     ' fermer tout les fichier avant de quiter l'UT 
                     'The following steps will try to close all opened files 
-                    Dim retClose As Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Me.Resources), Paths.BlankFolder(Resources), Resources)
+                    Dim retClose As Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Me.Resources), Paths.SourceFolder(Resources), Resources)
 
                     'Vérifier que  tout est OK sinon sortir
-                    If retClose.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                    If retClose.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return retClose
                     End If
@@ -498,7 +505,7 @@ Friend Class AU3x6701
             ' Each step below runs only if the one before returned Ready. If closing the other
             ' files fails, the user parameters are not restored and the final tasks do not
             ' run.
-            If ret.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ret.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return ret
             End If
@@ -507,15 +514,15 @@ Friend Class AU3x6701
             My.Component.TestComplete.RestoreUserParameters(Me.userParameters)
 
             'Fermer tous les documents ouverts dans le répertoire Jalralor / eleve
-            ret = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Me.Resources), Paths.BlankFolder(Resources), Resources)
-            If ret.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            ret = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Me.Resources), Paths.SourceFolder(Resources), Resources)
+            If ret.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return ret
             End If
 
             'Exécuter les tâches communes de fin des unités de test
             ret = My.Component.TestComplete.FinalTasks(Me.Resources)
-            If ret.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ret.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return ret
             End If

@@ -63,7 +63,7 @@ Partial Class AU3x6705 : Inherits AssignedUnitModel
                 result.Message = Resources.GetStringValue("Html_Response_A")
 
                 FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return New ReadyState(ReadyState.EnuReadyState.reReadyState_Ok)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' An unreadable range in either address stops grading here, before any text is
@@ -74,7 +74,7 @@ Partial Class AU3x6705 : Inherits AssignedUnitModel
                 result.Message = Resources.GetStringValue("Html_Response_E")
 
                 FinTrace(Me.GetType.ToString, "Test", "Html_Response_E")
-                Return New ReadyState(ReadyState.EnuReadyState.reReadyState_Ok)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' The resource text is converted to Boolean, so it must be convertible (for
@@ -104,7 +104,7 @@ Partial Class AU3x6705 : Inherits AssignedUnitModel
                 result.Message = Resources.GetStringValue("Html_Response_B")
 
                 FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New ReadyState(ReadyState.EnuReadyState.reReadyState_Ok)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             If ReturnAddressState = enuEnvelopeAddressState.MISSING OrElse _
@@ -113,7 +113,7 @@ Partial Class AU3x6705 : Inherits AssignedUnitModel
                 result.Message = Resources.GetStringValue("Html_Response_C")
 
                 FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New ReadyState(ReadyState.EnuReadyState.reReadyState_Ok)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' The application's user address must differ from the expected return-address
@@ -123,7 +123,7 @@ Partial Class AU3x6705 : Inherits AssignedUnitModel
                 result.Message = Resources.GetStringValue("Html_Response_D")
 
                 FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
-                Return New ReadyState(ReadyState.EnuReadyState.reReadyState_Ok)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' The size is compared exactly as given, case included.
@@ -132,7 +132,7 @@ Partial Class AU3x6705 : Inherits AssignedUnitModel
                 result.Message = Resources.GetStringValue("Html_Response_F")
 
                 FinTrace(Me.GetType.ToString, "Test", "Html_Response_F")
-                Return New ReadyState(ReadyState.EnuReadyState.reReadyState_Ok)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' Si toutes les réponses sont vrais alors : 
@@ -157,7 +157,7 @@ Partial Class AU3x6705 : Inherits AssignedUnitModel
 
         ' on sort de la fonction Test d'un coup
         FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New ReadyState(ReadyState.EnuReadyState.reReadyState_Ok)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
     End Function
 
     Private Function GetAddressState(ByVal envelope As Interop.Word.Envelope, ByVal isReturnAddress As Boolean) As enuEnvelopeAddressState

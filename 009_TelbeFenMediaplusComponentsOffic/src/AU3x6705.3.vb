@@ -26,10 +26,10 @@ Partial Class AU3x6705 : Inherits AssignedUnitModel
             ' before leaving, and a failure while closing replaces the original state. Any
             ' other non-Ok state leaves everything open and skips the restores below.
             returnedState = My.Component.TestComplete.CommonTasks(Resources, False)
-            If returnedState.ReadyState <> ReadyState.EnuReadyState.reReadyState_Ok Then
-                If returnedState.ReadyState = ReadyState.EnuReadyState.reReadyState_CriticalError Then
+            If returnedState.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                If returnedState.ReadyState = ReadyState.EnuReadyState.Ko Then
                     Dim closeState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
-                    If closeState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.reReadyState_Ok Then
+                    If closeState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Return closeState
                     End If
                 End If
@@ -43,7 +43,7 @@ Partial Class AU3x6705 : Inherits AssignedUnitModel
             My.Component.TestComplete.RestoreParamDocument(userParameters)
             My.Component.TestComplete.CloseWorkingFile(Resources, 1)
             returnedState = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If returnedState.ReadyState <> ReadyState.EnuReadyState.reReadyState_Ok Then
+            If returnedState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "TestComplete")
                 Return returnedState
             End If
@@ -53,13 +53,13 @@ Partial Class AU3x6705 : Inherits AssignedUnitModel
             ' This runs after the restores, so if it fails the learner's settings are already
             ' back in place.
             returnedState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
-            If returnedState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.reReadyState_Ok Then
+            If returnedState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "TestComplete")
                 Return returnedState
             End If
 
             returnedState = My.Component.TestComplete.FinalTasks(Resources)
-            If returnedState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.reReadyState_Ok Then
+            If returnedState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "TestComplete")
                 Return returnedState
             End If

@@ -73,7 +73,7 @@ Partial Class AU3x6705 : Inherits AssignedUnitModel
             Dim returnedState As ReadyState
 
             returnedState = My.Component.PreInit.IsValidApplication(Resources)
-            If returnedState.ReadyState <> ReadyState.EnuReadyState.reReadyState_Ok Then
+            If returnedState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreInit")
                 Return returnedState
             End If
@@ -239,7 +239,7 @@ Partial Class AU3x6705 : Inherits AssignedUnitModel
             ' Each check below returns the first non-Ok state at once, so a later check runs
             ' only when all earlier ones passed.
             returnedState = My.Component.PreTest.CommonTasks(Resources, False)
-            If returnedState.ReadyState <> ReadyState.EnuReadyState.reReadyState_Ok Then
+            If returnedState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnedState
             End If
@@ -251,19 +251,19 @@ Partial Class AU3x6705 : Inherits AssignedUnitModel
 
             'Obtention du document de l'utilisateur
             returnedState = My.Component.PreTest.GetDocument(Resources, document, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If returnedState.ReadyState <> ReadyState.EnuReadyState.reReadyState_Ok Then
+            If returnedState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnedState
             End If
 
             returnedState = My.Component.PreTest.IsDocumentActive(Resources, document)
-            If returnedState.ReadyState <> ReadyState.EnuReadyState.reReadyState_Ok Then
+            If returnedState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnedState
             End If
 
             returnedState = My.Component.PreTest.ViewIncorrect(Resources)
-            If returnedState.ReadyState <> ReadyState.EnuReadyState.reReadyState_Ok Then
+            If returnedState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnedState
             End If
@@ -272,7 +272,7 @@ Partial Class AU3x6705 : Inherits AssignedUnitModel
             returnedState = My.Component.PreTest.BookmarkExists(Resources, document, "e01")
             ' The document must contain a bookmark named e01. Without it, the phase stops here
             ' with the returned state.
-            If returnedState.ReadyState <> ReadyState.EnuReadyState.reReadyState_Ok Then
+            If returnedState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnedState
             End If

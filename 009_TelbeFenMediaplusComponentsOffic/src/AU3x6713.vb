@@ -71,7 +71,7 @@ Friend Class AU3x6713
 			
 			' Test si l'unité assignée peut se dérouler sur l'application courante.
             Dim state As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.PreInit.IsValidApplication(Me.Resources)
-			If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                  Return state
             End If
 
@@ -263,7 +263,7 @@ Friend Class AU3x6713
 
             ' Action commune aux phases de prétest et de test
 			Dim state As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks(Me.Resources, False)
-            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.[GetType]().ToString(), "PreTest")
                 Return state
             End If
@@ -273,35 +273,35 @@ Friend Class AU3x6713
 
             ' Verif si le document est existant
             state = My.Component.PreTest.GetDocument(Me.Resources, document, Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.[GetType]().ToString(), "PreTest")
                 Return state
             End If
 
             ' Verif si le document est active
             state = My.Component.PreTest.IsDocumentActive(Me.Resources, document)
-            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.[GetType]().ToString(), "PreTest")
                 Return state
             End If
 
             ' Verif que le type d'affichage est correct
             state = My.Component.PreTest.ViewIncorrect(Me.Resources)
-            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.[GetType]().ToString(), "PreTest")
                 Return state
             End If
 
             ' Verif si il y a les marques de signet dans le document
             state = My.Component.PreTest.BookmarkExists(Me.Resources, document, New String() {"s01", "t01"})
-            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.[GetType]().ToString(), "PreTest")
                 Return state
             End If
 
             ' Verif si le document est un document de fusion
             state = My.Component.PreTest.isMergedDocument(Me.Resources, document)
-            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.[GetType]().ToString(), "PreTest")
                 Return state
             End If
@@ -345,15 +345,15 @@ Friend Class AU3x6713
 
         Try
             Dim state As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Me.Resources, False)
-            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' On controle que le testComplete ne soit pas appelé par le gestionnaire d'erreur.
-                If state.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.BadResult Then
+                If state.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
 
                     ' Only a BadResult first closes every file in the working folders. Any other
                     ' non-Ready state is returned without closing anything.
                     Dim closeState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Me.Resources), Paths(Me.Resources, False), Me.Resources)
-                    If closeState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                    If closeState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                         ' Traces
                         Tools.TraceHelp.FinTrace(Me.[GetType]().ToString(), "TestComplete")
@@ -381,7 +381,7 @@ Friend Class AU3x6713
             ' An early return here or below leaves the remaining steps undone. This includes
             ' restoring the user parameters, which runs only after the other files have closed.
             state = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.[GetType]().ToString(), "TestComplete")
                 Return state
             End If
@@ -392,14 +392,14 @@ Friend Class AU3x6713
 
 
             state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Me.Resources), Paths(Me.Resources, False), Me.Resources)
-            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.[GetType]().ToString(), "TestComplete")
                 Return state
             End If
 
             ' Taches finales
             state = My.Component.TestComplete.FinalTasks(Me.Resources)
-            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.[GetType]().ToString(), "TestComplete")
                 Return state
             End If

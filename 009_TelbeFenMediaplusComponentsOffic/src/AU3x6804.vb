@@ -386,7 +386,7 @@ Friend Class AU3x6804
             End If
 
             'Vider le dossier des résultats s'il existe et qu'il contient des éléments
-            Client.Plugin.Base.Component.FileSystem.EmptyTheFolder(Me.Paths.ResultsFolder(Me.Resources))
+            Client.Plugin.Base.Component.FileSystem.EmptyTheFolder(Me.Paths.SourceFolder(Me.Resources))
 
             'Fonction généric classe dans le composant Commun
             My.Component.PreInit.CommonTasks(Me.Resources.ApplicationProcessName, Me.Resources, Nothing)
@@ -732,7 +732,7 @@ Friend Class AU3x6804
                 ' returning. Other non-Ok states return without closing anything.
                 If rdtsState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.KO Then
                     'Fermer les fichiers présents dans les répertoires de l'usager
-                    Dim rdtsCloseState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.ResultsFolder(Me.Resources), Me.Resources)
+                    Dim rdtsCloseState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.SourceFolder(Me.Resources), Me.Resources)
                     If rdtsCloseState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return rdtsCloseState
@@ -759,7 +759,7 @@ Friend Class AU3x6804
             My.Component.TestComplete.RestoreUserParameters(Me.userParameters)
 
             'Fermer les fichiers présents dans les répertoires de l'usager
-            rdtsState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.ResultsFolder(Me.Resources), Me.Resources)
+            rdtsState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.SourceFolder(Me.Resources), Me.Resources)
             If rdtsState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return rdtsState

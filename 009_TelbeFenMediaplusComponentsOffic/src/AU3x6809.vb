@@ -72,7 +72,7 @@ Friend Class AU3x6809
 
 			' Stops before emptying folders or saving parameters if the application check is not
 			' Ready.
-			If rsReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If rsReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
 				Return rsReturn
 			End If
@@ -196,7 +196,7 @@ Friend Class AU3x6809
 			' Fonctions perso, préfixer avec My.component.pretest
 			rsReturn = My.Component.PreTest.CommonTasks(Resources)
 
-			If rsReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If rsReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return rsReturn
 			End If
@@ -204,19 +204,19 @@ Friend Class AU3x6809
 			My.Component.ApplicationManager.Activate()
 
 			rsReturn = My.Component.PreTest.GetDocument(Resources, document, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-			If rsReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If rsReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return rsReturn
 			End If
 
 			rsReturn = My.Component.PreTest.IsDocumentActive(Resources, document)
-			If rsReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If rsReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return rsReturn
 			End If
 
 			rsReturn = My.Component.PreTest.ViewIncorrect(Resources)
-			If rsReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If rsReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return rsReturn
 			End If
@@ -226,13 +226,13 @@ Friend Class AU3x6809
 			rsReturn = My.Component.PreTest.BookmarkExists(Resources, document,
 															  New String() {bookmarkNames.MacNeice.ToString, bookmarkNames.OBrien.ToString, bookmarkNames.Yeats.ToString})
 
-			If rsReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If rsReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return rsReturn
 			End If
 
 			rsReturn = My.Component.PreTest.IsNumberparagraphOK(Resources, document, documentManager)
-			If rsReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If rsReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return rsReturn
 			End If
@@ -275,14 +275,14 @@ Friend Class AU3x6809
 				result.Score = 0
 				result.Message = Resources.GetStringValue("Html_Response_A")
 				TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-				Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+				Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 			End If
 
 			If document.Fields.Count > 1 Then
 				result.Score = 0
 				result.Message = Resources.GetStringValue("Html_Response_E")
 				TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_E")
-				Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+				Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 			End If
 
 			'Vérifier le type du champ.
@@ -290,7 +290,7 @@ Friend Class AU3x6809
 				result.Score = 0
 				result.Message = Resources.GetStringValue("Html_Response_B")
 				TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-				Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+				Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
 			Else
 				' Spaces are stripped so the field code reads as one run, e.g. " PAGEREF Yeats \h
@@ -315,7 +315,7 @@ Friend Class AU3x6809
 					result.Score = 0
 					result.Message = Resources.GetStringValue("Html_Response_C")
 					TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-					Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+					Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
 
 				End If
@@ -325,7 +325,7 @@ Friend Class AU3x6809
 					result.Score = 0
 					result.Message = Resources.GetStringValue("Html_Response_D")
 					TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
-					Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+					Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 				End If
 
 			End If
@@ -350,7 +350,7 @@ Friend Class AU3x6809
 		End Try
 
 		TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-		Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+		Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
 	End Function
 
@@ -362,12 +362,12 @@ Friend Class AU3x6809
 		Try
 
 			rsReturn = My.Component.TestComplete.CommonTasks(Resources)
-			If rsReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If rsReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				' On NotReady the Jalralor folders are still emptied of open files. If that also
 				' fails, its state is returned in place of the common-task state.
-				If rsReturn.ReadyState = AssignedUnit.ReadyState.EnuReadyState.NotReady Then
-					Dim cls = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFilePath(Resources), Resources)
-					If cls.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+				If rsReturn.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+					Dim cls = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFolder(Resources), Resources)
+					If cls.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 						TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
 						Return cls
 					End If
@@ -382,19 +382,19 @@ Friend Class AU3x6809
 			My.Component.TestComplete.RestoreParamDocument(userParameters)
 			My.Component.TestComplete.CloseWorkingFile(Resources)
 			rsReturn = My.Component.TestComplete.CloseOtherFiles(Resources)
-			If rsReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If rsReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
 				Return rsReturn
 			End If
 			My.Component.TestComplete.RestoreUserParameters(userParameters)
-			rsReturn = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFilePath(Resources), Resources)
-			If rsReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			rsReturn = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFolder(Resources), Resources)
+			If rsReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
 				Return rsReturn
 			End If
 
 			rsReturn = My.Component.TestComplete.FinalTasks(Resources)
-			If rsReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If rsReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
 				Return rsReturn
 			End If

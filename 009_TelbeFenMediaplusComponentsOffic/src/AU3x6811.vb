@@ -111,7 +111,7 @@ Friend Class AU3x6811
 			End If
 
 			' The folder is emptied here so the copy made in Init starts from an empty folder.
-			Component.FileSystem.EmptyTheFolder(Paths(Resources, False))
+			Client.Plugin.Base.Component.FileSystem.EmptyTheFolder(Paths(Resources, False))
 
 			My.Component.PreInit.CommonTasks(Resources.ApplicationProcessName, Resources, Nothing)
 
@@ -150,22 +150,22 @@ Friend Class AU3x6811
 		TraceHelp.DebutTrace(Me.GetType.ToString(), "Init")
 		' These only describe the copy. The Finally block releases them whether the copy succeeds
 		' or fails.
-		Dim fInfos As Component.FileInfos = Nothing
-		Dim fiInfos As Component.FolderInfos = Nothing
+		Dim fInfos As Client.Plugin.Base.Component.FileInfos = Nothing
+		Dim fiInfos As Client.Plugin.Base.Component.FolderInfos = Nothing
 
 		Try
 
 			Try
 
-				fiInfos = New Component.FolderInfos()
+				fiInfos = New Client.Plugin.Base.Component.FolderInfos()
 				fiInfos.SourceFolder = Paths.SourceFilePath
 				fiInfos.DestinationFolder = Paths.WorkingFolder(Resources)
 
-				fInfos = New Component.FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
+				fInfos = New Client.Plugin.Base.Component.FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
 
 				fiInfos.FileInfosList.Add(fInfos)
 
-				Component.FileSystem.FileCopy(fiInfos)
+				Client.Plugin.Base.Component.FileSystem.FileCopy(fiInfos)
 
 				' The document opened is the copy in the working folder, never the source file.
 				' Later phases check and close this same instance.
@@ -339,7 +339,7 @@ Friend Class AU3x6811
             If (resultTestComplete.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 ' Only a Back choice closes the files in the working folders before returning. Any
                 ' other non-Ok state returns with the files left as they are.
-                If (resultTestComplete.ReadyState = AssignedUnit.ReadyState.EnuReadyState.UserChoice_Back) Then
+                If (resultTestComplete.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko) Then
                     Dim result As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
                     If (result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                         TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
@@ -429,7 +429,7 @@ Friend Class AU3x6811
 
                 TraceHelp.FinTrace(Me.GetType.ToString(), "HasCorrectSections", "ShowDialogAndStartAgain")
 
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.UserChoice_Cancel, messageContent)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, messageContent)
             End If
 
             Trace.TraceInformation("Retour : Ok")
@@ -536,7 +536,7 @@ Friend Class AU3x6811
 
                 TraceHelp.FinTrace(Me.GetType.ToString(), "CountPagesOk", "ShowDialogAndStartAgain")
 
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.UserChoice_Cancel, messageContent)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, messageContent)
             End If
 
             TraceHelp.FinTrace(Me.GetType.ToString(), "CountPagesOk", "Ok")

@@ -85,7 +85,7 @@ Friend Class AU3x6817
 
             ConditionChargement = My.Component.PreInit.IsValidApplication(Resources)
 
-            If ConditionChargement.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ConditionChargement.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
 
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
@@ -96,7 +96,7 @@ Friend Class AU3x6817
 
             ' Reached only when IsValidApplication reports Ready. Any other state is returned
             ' before the source folder is emptied or the user parameters are saved.
-            BaseComponent.FileSystem.EmptyTheFolder(Paths.SourceFilePath(Resources, False))
+            BaseComponent.FileSystem.EmptyTheFolder(Paths.SourceFolder(Resources, False))
 
             My.Component.PreInit.CommonTasks(Resources.ApplicationProcessName, Resources, Nothing)
 
@@ -315,7 +315,7 @@ Friend Class AU3x6817
 
             ConditionChargement = My.Component.PreTest.CommonTasks(Resources, False)
 
-            If ConditionChargement.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ConditionChargement.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
 
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
@@ -331,7 +331,7 @@ Friend Class AU3x6817
             ' PreTest also requires t01, t02 and t03, the bookmarks InitComplete jumps to.
             ConditionChargement = My.Component.PreTest.GetDocument(Resources, Me.document, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
 
-            If ConditionChargement.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ConditionChargement.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
 
@@ -341,7 +341,7 @@ Friend Class AU3x6817
 
             ConditionChargement = My.Component.PreTest.IsDocumentActive(Resources, Me.document)
 
-            If ConditionChargement.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ConditionChargement.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
 
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
@@ -352,7 +352,7 @@ Friend Class AU3x6817
 
             ConditionChargement = My.Component.PreTest.ViewIncorrect(Resources)
 
-            If ConditionChargement.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ConditionChargement.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
 
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
@@ -368,7 +368,7 @@ Friend Class AU3x6817
             'Si aucun signets, la tache sera bloquée.
             ConditionChargement = My.Component.PreTest.BookmarkExists(Resources, Me.document, BookmarkNames)
 
-            If ConditionChargement.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ConditionChargement.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
 
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
@@ -380,7 +380,7 @@ Friend Class AU3x6817
             'Calcul du nb de sommaires
             ConditionChargement = My.Component.PreTest.CountTableOfContents(Resources, Me.document)
 
-            If ConditionChargement.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ConditionChargement.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
 
@@ -443,7 +443,7 @@ Friend Class AU3x6817
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_A")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_A")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             End If
 
@@ -452,7 +452,7 @@ Friend Class AU3x6817
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             End If
 
@@ -462,7 +462,7 @@ Friend Class AU3x6817
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_E")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_E")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             End If
 
@@ -471,7 +471,7 @@ Friend Class AU3x6817
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_F")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_F")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             End If
 
@@ -483,7 +483,7 @@ Friend Class AU3x6817
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_C")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             End If
 
@@ -497,7 +497,7 @@ Friend Class AU3x6817
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_D")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_D")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             End If
 
@@ -530,7 +530,7 @@ Friend Class AU3x6817
 
         Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Ok")
 
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -551,20 +551,20 @@ Friend Class AU3x6817
 
             functionReturnValue = My.Component.TestComplete.CommonTasks(Resources, False)
 
-            If functionReturnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If functionReturnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' Only an UnReady state leads to closing the files in the working and source
                 ' folders first. If that close fails, its own state is returned instead of the
                 ' original one. Other non-Ready states are returned without closing anything.
-                If functionReturnValue.ReadyState = AssignedUnit.ReadyState.EnuReadyState.UnReady Then
+                If functionReturnValue.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
 
                     Dim closeReturnValue As AssignedUnit.ReadyState = _
                         My.Component.TestComplete.CloseAllFilesInJalralorFolders( _
                                 Paths.WorkingFolder(Resources), _
-                                Paths.SourceFilePath(Resources, False), _
+                                Paths.SourceFolder(Resources, False), _
                                 Resources)
 
-                    If closeReturnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                    If closeReturnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
 
@@ -592,7 +592,7 @@ Friend Class AU3x6817
             ' the folders are not closed.
             functionReturnValue = My.Component.TestComplete.CloseOtherFiles(Resources)
 
-            If functionReturnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If functionReturnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
 
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
@@ -607,10 +607,10 @@ Friend Class AU3x6817
             functionReturnValue = _
                 My.Component.TestComplete.CloseAllFilesInJalralorFolders( _
                     Paths.WorkingFolder(Resources), _
-                    Paths.SourceFilePath(Resources, False), _
+                    Paths.SourceFolder(Resources, False), _
                     Resources)
 
-            If functionReturnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If functionReturnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
 
@@ -621,7 +621,7 @@ Friend Class AU3x6817
             functionReturnValue = My.Component.TestComplete.FinalTasks(Resources)
 
 
-            If functionReturnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If functionReturnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
 
@@ -721,5 +721,33 @@ Friend Class AU3x6817
     End Function
 
 #End Region
+
+    ''' <summary>
+    ''' Nombre de citations (champs CITATION ou QUOTE) du document ; field reçoit la dernière.
+    ''' </summary>
+    Private Function GetCitationCount(ByVal document As Document, ByRef field As Field) As Integer
+        Tools.TraceHelp.DebutTrace(Me.GetType.ToString(), "GetCitationCount")
+        Try
+            Dim count As Integer = 0
+            For Each documentField As Field In document.Fields
+                If documentField.Type = WdFieldType.wdFieldCitation Or documentField.Type = WdFieldType.wdFieldQuote Then
+                    count += 1
+                    field = documentField
+                End If
+            Next
+            Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "GetCitationCount", "Retour : " & count)
+            Return count
+
+        Catch ex As Exceptions.WindowsApplicationException
+            Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "GetCitationCount")
+            Throw
+        Catch ex As Exception
+            Dim Except As New Exceptions.WindowsApplicationException("Une erreur est survenue durant le décompte des citations du point : " & Me.GetType.ToString(), ex)
+            Except.ErrorNumber = enuExceptionNumber.AU3x6817_GetCitationCount_Error
+            Trace.TraceError("Error : " & Except.ToString())
+            Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "GetCitationCount")
+            Throw Except
+        End Try
+    End Function
 
 End Class

@@ -76,7 +76,7 @@ Partial Class AU3x6913
             oReadyStateResultIsValidApplication = My.Component.PreInit.IsValidApplication(Me.Resources)
             ' The environment is checked first, so an invalid environment returns before the
             ' unit folder is emptied.
-            If oReadyStateResultIsValidApplication.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If oReadyStateResultIsValidApplication.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return oReadyStateResultIsValidApplication
             End If
@@ -198,7 +198,7 @@ Partial Class AU3x6913
             oReadyStateResult = My.Component.PreTest.CommonTasks(Me.Resources, False)
             ' Each check hands its non-Ready state back unchanged, and the phase stops at the
             ' first one.
-            If oReadyStateResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If oReadyStateResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oReadyStateResult
             End If
@@ -208,21 +208,21 @@ Partial Class AU3x6913
 
             '3 - Recuperation du docuemnt actif
             oReadyStateResult = My.Component.PreTest.GetDocument(Me.Resources, Me.document, Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Me.Paths)
-            If oReadyStateResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If oReadyStateResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oReadyStateResult
             End If
 
             '5 - Vérification si le document est actif
             oReadyStateResult = My.Component.PreTest.IsDocumentActive(Me.Resources, Me.document)
-            If oReadyStateResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If oReadyStateResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oReadyStateResult
             End If
 
             '6 -  Gestion de la vue 
             oReadyStateResult = My.Component.PreTest.ViewIncorrect(Me.Resources)
-            If oReadyStateResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If oReadyStateResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oReadyStateResult
             End If
@@ -235,7 +235,7 @@ Partial Class AU3x6913
                                          "s02", _
                                          "s03")
 
-            If oReadyStateResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If oReadyStateResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oReadyStateResult
             End If
@@ -276,17 +276,17 @@ Partial Class AU3x6913
             ' state.
             If isSignetS1Ok(Me.document, result) = False Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             If isSignetS2Ok(Me.document, result) = False Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             If isSignetS3Ok(Me.document, result) = False Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Score 100 is reached only when all three checks pass.
@@ -308,7 +308,7 @@ Partial Class AU3x6913
             Me.document = Nothing
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
 
@@ -320,13 +320,13 @@ Partial Class AU3x6913
 
             '1 - Tâches communes
             oReadyStateResult = My.Component.TestComplete.CommonTasks(Me.Resources, False)
-            If oReadyStateResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If oReadyStateResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On a user stop the exercise files are still closed. If that closing fails,
                 ' its state is returned in place of User_Stop. Any other non-Ready state
                 ' returns without closing anything.
-                If oReadyStateResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.User_Stop Then
+                If oReadyStateResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim oReadyStateResultClose As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths(Me.Resources, False), Me.Resources)
-                    If oReadyStateResultClose.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                    If oReadyStateResultClose.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return oReadyStateResultClose
                     End If
@@ -343,7 +343,7 @@ Partial Class AU3x6913
 
             '6 - Fermeture des autres fichiers ouverts d'JALRALOR
             oReadyStateResult = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If oReadyStateResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If oReadyStateResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return oReadyStateResult
             End If
@@ -353,14 +353,14 @@ Partial Class AU3x6913
 
             '8 - Fermeture des fichiers d'Jalralor avant le démarage de l'ua
             oReadyStateResult = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths(Me.Resources, False), Me.Resources)
-            If oReadyStateResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If oReadyStateResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return oReadyStateResult
             End If
 
             '8 - Tâches finales
             oReadyStateResult = My.Component.TestComplete.FinalTasks(Me.Resources)
-            If oReadyStateResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If oReadyStateResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return oReadyStateResult
             End If
@@ -491,5 +491,60 @@ Partial Class AU3x6913
         End Try
     End Function
 #End Region
+
+    ''' <summary>
+    ''' Signet s01 : un seul contrôle (contenu riche ou formulaire), dont le type est retenu pour
+    ''' les signets s02 et s03.
+    ''' </summary>
+    Private Function isSignetS1Ok(ByVal document As Document, ByRef result As Interfaces.AssignedUnit.Result) As Boolean
+        Return isSignetOk(document, result, "s01", "Html_Response_A", "Html_Response_B", enuExceptionNumber.AU3x6913_isSignetS1Ok_Error)
+    End Function
+
+    '<summary>Signet s02 : un seul contrôle, du même type que celui du signet s01</summary>
+    Private Function isSignetS2Ok(ByVal document As Document, ByRef result As Interfaces.AssignedUnit.Result) As Boolean
+        Return isSignetOk(document, result, "s02", "Html_Response_C", "Html_Response_D", enuExceptionNumber.AU3x6913_isSignetS2Ok_Error)
+    End Function
+
+    '<summary>Signet s03 : un seul contrôle, du même type que celui du signet s01</summary>
+    Private Function isSignetS3Ok(ByVal document As Document, ByRef result As Interfaces.AssignedUnit.Result) As Boolean
+        Return isSignetOk(document, result, "s03", "Html_Response_E", "Html_Response_F", enuExceptionNumber.AU3x6913_isSignetS3Ok_Error)
+    End Function
+
+    ''' <summary>
+    ''' Contrôle d'un signet : ControlInRangeOk sur sa plage ; s01 fixe le type de contrôle
+    ''' attendu, un autre type dans s02 ou s03 donne Html_Response_G.
+    ''' </summary>
+    Private Function isSignetOk(ByVal document As Document, ByRef result As Interfaces.AssignedUnit.Result, ByVal bookmarkName As String, ByVal messageNoControl As String, ByVal messageTooManyControl As String, ByVal errorNumber As enuExceptionNumber) As Boolean
+        TraceHelp.DebutTrace(Me.GetType.ToString, "isSignetOk " & bookmarkName)
+        Try
+            Dim rangeType As String = String.Empty
+            If Not ControlInRangeOk(result, document.Bookmarks(bookmarkName).Range, Me.Resources.GetStringValue(messageNoControl), Me.Resources.GetStringValue(messageTooManyControl), rangeType) Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "isSignetOk " & bookmarkName, "False")
+                Return False
+            End If
+
+            If bookmarkName = "s01" Then
+                Me.typeControl = rangeType
+            ElseIf rangeType <> Me.typeControl Then
+                result.Score = 0
+                result.Message = Me.Resources.GetStringValue("Html_Response_G")
+                TraceHelp.FinTrace(Me.GetType.ToString, "isSignetOk " & bookmarkName, "Html_Response_G")
+                Return False
+            End If
+
+            TraceHelp.FinTrace(Me.GetType.ToString, "isSignetOk " & bookmarkName, "True")
+            Return True
+
+        Catch ex As WindowsApplicationException
+            TraceHelp.FinTrace(Me.GetType.ToString, "isSignetOk " & bookmarkName)
+            Throw
+        Catch ex As Exception
+            Dim winEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'analyse du signet " & bookmarkName, ex)
+            winEx.ErrorNumber = errorNumber
+            Trace.TraceError("Error : " & winEx.ToString)
+            TraceHelp.FinTrace(Me.GetType.ToString, "isSignetOk " & bookmarkName)
+            Throw winEx
+        End Try
+    End Function
 
 End Class

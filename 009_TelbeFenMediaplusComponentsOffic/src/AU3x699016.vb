@@ -101,7 +101,7 @@ Friend Class AU3x699016
             Dim loReadyState As Base.AssignedUnit.ReadyState = My.Component.PreInit.IsHtmlFileExist(lsUri, Resources)
 
             ' Si l'état retourné n'est pas celui attendu, on quitte
-            If loReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.NoActionCompleted Then
+            If loReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Sortie de la méthode avec le code retour correspondant
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return loReadyState
@@ -309,7 +309,7 @@ Friend Class AU3x699016
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
         ' Test returns NoActionCompleted whatever the score. The score and message reach the
         ' caller only through result.
-        Return New AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.NoActionCompleted)    ' Sortie de la méthode avec le code retour correspondant
+        Return New AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)    ' Sortie de la méthode avec le code retour correspondant
     End Function
 
     ''' <summary>

@@ -438,6 +438,11 @@ Namespace Global.Microsoft.Office.Interop.Word
 
     Public Class PageSetup
         Inherits StandInObject
+        Public ReadOnly Property TextColumns As TextColumns
+            Get
+                Return New TextColumns(Me)
+            End Get
+        End Property
         Public Property Orientation As WdOrientation
             Get
                 Return GetValue("Orientation", WdOrientation.wdOrientPortrait)
@@ -470,6 +475,22 @@ Namespace Global.Microsoft.Office.Interop.Word
                 SetValue("TopMargin", value)
             End Set
         End Property
+    End Class
+
+    ''' <summary>The page's text columns: their number, kept in the page setup.</summary>
+    Public Class TextColumns
+        Private ReadOnly pioPageSetup As PageSetup
+        Friend Sub New(ByVal pageSetup As PageSetup)
+            pioPageSetup = pageSetup
+        End Sub
+        Public ReadOnly Property Count As Integer
+            Get
+                Return pioPageSetup.Values.GetValue("TextColumns", 1)
+            End Get
+        End Property
+        Public Sub SetCount(ByVal NumColumns As Integer)
+            pioPageSetup.Values("TextColumns") = NumColumns
+        End Sub
     End Class
 
 End Namespace

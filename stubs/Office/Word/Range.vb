@@ -28,6 +28,20 @@ Namespace Global.Microsoft.Office.Interop.Word
             End Get
         End Property
 
+        ''' <summary>The document's page setup (one for the whole document here).</summary>
+        Public ReadOnly Property PageSetup As PageSetup
+            Get
+                Return pioDocument.PageSetup
+            End Get
+        End Property
+
+        ''' <summary>The document's sections (the range is taken to span them all).</summary>
+        Public ReadOnly Property Sections As Sections
+            Get
+                Return pioDocument.Sections
+            End Get
+        End Property
+
         Public Overridable Property Start As Integer
             Get
                 Return pioStart

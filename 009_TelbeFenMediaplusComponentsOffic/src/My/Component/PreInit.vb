@@ -19,7 +19,7 @@ Friend NotInheritable Class PreInit
     ''' <summary>
     ''' Méthode de préinitialisation pour le lancement de l'application office
     ''' </summary>
-    Friend Shared Function IsApplicationStarted(ByVal resources As ResourceManager) As AssignedUnit.ReadyState
+    Friend Shared Function IsApplicationStarted(ByVal resources As V1.ResourceManager) As AssignedUnit.ReadyState
         ' Déclaration des variables
         Dim ProcessData As List(Of Process)
         Dim messageBoxData As MessageBoxContent = Nothing
@@ -76,7 +76,7 @@ Friend NotInheritable Class PreInit
     ''' Méthode de préinitialisation "commune". 
     ''' Ferme tous les documents ouverts et Créer une instance de l'application office 
     ''' </summary>
-    Friend Shared Sub CommonTasks(ByVal processName As String, ByVal resources As ResourceManager, Optional ByRef App101Manager As AU101 = Nothing)
+    Friend Shared Function CommonTasks(ByVal processName As String, ByVal resources As V1.ResourceManager, Optional ByRef App101Manager As AU101 = Nothing) As AssignedUnit.ReadyState
         Dim currentDoc As Document = Nothing
         Dim enuApplicationState As ApplicationManager.EnuApplicationSate
         Dim isShellExec As Boolean = False
@@ -123,12 +123,13 @@ Friend NotInheritable Class PreInit
             Throw w
         End Try
         FinTrace("PreInit", System.Reflection.MethodInfo.GetCurrentMethod.Name)
-    End Sub
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
+    End Function
 
     ''' <summary>
     ''' Sauvegarde les paramétres utilisateur de word
     ''' </summary>
-    Friend Shared Function SaveUserParameters(ByVal resources As ResourceManager) As UserParameters
+    Friend Shared Function SaveUserParameters(ByVal resources As V1.ResourceManager) As UserParameters
         Dim userParameters As New UserParameters
         Dim regKey As Microsoft.Win32.RegistryKey = Nothing
         DebutTrace("PreInit", System.Reflection.MethodInfo.GetCurrentMethod.Name)
@@ -141,7 +142,7 @@ Friend NotInheritable Class PreInit
             userParameters.UserName = ApplicationManager.Application.UserName
             userParameters.UserInitials = ApplicationManager.Application.UserInitials
 
-            regKey = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\15.0\Word\Options", True)
+            regKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\15.0\Word\Options", True)
 
             If Not regKey Is Nothing Then
                 ' "-1" records that SQLSecurityCheck was absent, which keeps it apart from a saved
@@ -207,7 +208,7 @@ Friend NotInheritable Class PreInit
     ''' <summary>
     ''' Vérifie les cléfs de registres de word
     ''' </summary>
-    Friend Shared Function IsValidApplication(ByVal resources As ResourceManager) As AssignedUnit.ReadyState
+    Friend Shared Function IsValidApplication(ByVal resources As V1.ResourceManager) As AssignedUnit.ReadyState
         ' Déclaration des variables
         Dim messageBoxData As New MessageBoxContent
         Dim regKey As Microsoft.Win32.RegistryKey = Nothing
@@ -216,7 +217,7 @@ Friend NotInheritable Class PreInit
         DebutTrace("PreInit", System.Reflection.MethodInfo.GetCurrentMethod.Name)
         Try
             ' Test de la version de l'application
-            If Type.GetTypeFromProgID("Word.Application.15") Is Nothing Then
+            If ComRegistry.ClassRegistry.GetTypeFromProgID("Word.Application.15") Is Nothing Then
                 messageBoxData = New MessageBoxContent
                 With messageBoxData
                     .Message = resources.GetStringValue("General_Message_E")
@@ -227,7 +228,7 @@ Friend NotInheritable Class PreInit
                 FinTrace("PreInit", System.Reflection.MethodInfo.GetCurrentMethod.Name, "ShowDialogAndImmediateExit")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndImmediateExit, messageBoxData)
             End If
-            regKey = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\15.0\Word")
+            regKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\15.0\Word")
             If regKey Is Nothing Then
                 messageBoxData = New MessageBoxContent
                 With messageBoxData
@@ -240,7 +241,7 @@ Friend NotInheritable Class PreInit
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndImmediateExit, messageBoxData)
             End If
             regKey.Close()
-            regKey1 = Registry.CurrentUser.OpenSubKey(resources.GetStringValue("var_registryPath_UserInfo"))
+            regKey1 = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(resources.GetStringValue("var_registryPath_UserInfo"))
             ' A missing user-info key and a key with no UserName value give the same message H as
             ' a missing Word key. The key path comes from the resources, not from this code.
             If regKey1 Is Nothing OrElse regKey1.GetValue("UserName") Is Nothing Then
@@ -305,7 +306,7 @@ Friend NotInheritable Class PreInit
     ''' Vérifie l'existence du fichier ressource
     ''' </summary>
     ''' <param name="sPathResource">Chemin du fichier ressource</param>
-    Friend Shared Function IsHtmlFileExist(ByVal sPathResource As String, ByVal resources As ResourceManager) As AssignedUnit.ReadyState
+    Friend Shared Function IsHtmlFileExist(ByVal sPathResource As String, ByVal resources As V1.ResourceManager) As AssignedUnit.ReadyState
         Dim messageBoxData As New MessageBoxContent
         Dim url As Uri
         DebutTrace("PreInit", System.Reflection.MethodInfo.GetCurrentMethod.Name)
@@ -347,7 +348,7 @@ Friend NotInheritable Class PreInit
     ''' </summary>
     Private Shared Sub SaveRegKey()
         Dim regkey As Microsoft.Win32.RegistryKey = Nothing
-        regkey = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\15.0\Common\Toolbars")
+        regkey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\15.0\Common\Toolbars")
         If Not regkey Is Nothing Then
             ' ScreenTipScheme is recorded only when present. Otherwise DisplayToolTips keeps the
             ' value UserParameters starts with.
@@ -356,7 +357,7 @@ Friend NotInheritable Class PreInit
             End If
             regkey.Close()
         End If
-        regkey = Registry.CurrentUser.OpenSubKey("SOFTWARE\Microsoft\Office\15.0\Word\Options")
+        regkey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("SOFTWARE\Microsoft\Office\15.0\Word\Options")
         If Not regkey Is Nothing Then
             If Not regkey.GetValue("DisableBootToOfficeStart") Is Nothing Then
                 ApplicationManager.currentUserRegkey.disableBootToOfficeStart = regkey.GetValue("DisableBootToOfficeStart").ToString
@@ -375,7 +376,7 @@ Friend NotInheritable Class PreInit
     Private Shared Sub ModifyRegKey()
         Dim regkey As Microsoft.Win32.RegistryKey = Nothing
         'Modification des clés dans la base de registre
-        regkey = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\15.0\Common\Toolbars", True)
+        regkey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\15.0\Common\Toolbars", True)
         If Not regkey Is Nothing Then
             ' Overwritten only when present, so no ScreenTipScheme value is created that
             ' SaveRegKey did not record.
@@ -385,7 +386,7 @@ Friend NotInheritable Class PreInit
             regkey.Close()
         End If
 
-        regkey = Registry.CurrentUser.OpenSubKey("SOFTWARE\Microsoft\Office\15.0\Word\Options", True)
+        regkey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("SOFTWARE\Microsoft\Office\15.0\Word\Options", True)
         If Not regkey Is Nothing Then
             ' Written whether or not the value existed. Its previous state was recorded by
             ' SaveRegKey as the value or "0".

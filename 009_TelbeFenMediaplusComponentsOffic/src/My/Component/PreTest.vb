@@ -284,7 +284,7 @@ Namespace My.Component
 
         End Function
 
-        Friend Shared Function BookmarkExists(ByVal resources As V1.ResourceManager, ByVal document As Microsoft.Office.Interop.Word.Document, ByVal bookmarks As String()) As AssignedUnit.ReadyState
+        Friend Shared Function BookmarkExists(ByVal resources As V1.ResourceManager, ByVal document As Microsoft.Office.Interop.Word.Document, ByVal ParamArray bookmarks As String()) As AssignedUnit.ReadyState
 
             Dim msgInfo As New V1.Forms.MessageBoxContent
             Dim listBookmark As New List(Of String)

@@ -19,19 +19,19 @@ Public Class ResourceManager
     ''' </summary>
     Public Shared Function GetTitleStyle(ByVal posLangue As Integer) As String
 
-        Return GetLocalResource(My.Resources.CommonResources.STYLE_TITLE_NAME, posLangue)
+        Return GetLocalResource(AssignedUnits.My.Resources.CommonResources.STYLE_TITLE_NAME, posLangue)
 
     End Function
 
     Public Shared Function GetTitleCharStyle(ByVal posLangue As Integer) As String
 
-        Return GetLocalResource(My.Resources.CommonResources.STYLE_TITLECHAR_NAME, posLangue)
+        Return GetLocalResource(AssignedUnits.My.Resources.CommonResources.STYLE_TITLECHAR_NAME, posLangue)
 
     End Function
 
     Public Shared Function GetNormalStyle(ByVal posLangue As Integer) As String
 
-        Return GetLocalResource(My.Resources.CommonResources.STYLE_NORMAL_NAME, posLangue)
+        Return GetLocalResource(AssignedUnits.My.Resources.CommonResources.STYLE_NORMAL_NAME, posLangue)
 
     End Function
 
@@ -51,38 +51,38 @@ Public Class ResourceManager
 
     Public Shared Function GetQuickAccessToolbar(ByVal posLangue As Integer) As String
 
-        Return GetLocalResource(My.Resources.CommonResources.TOOLBAR_QUICKACCESS, posLangue)
+        Return GetLocalResource(AssignedUnits.My.Resources.CommonResources.TOOLBAR_QUICKACCESS, posLangue)
 
     End Function
 
     Public Shared Function GetWordHelp(ByVal posLangue As Integer) As String
 
-        Return GetLocalResource(My.Resources.CommonResources.WORD_HELP, posLangue)
+        Return GetLocalResource(AssignedUnits.My.Resources.CommonResources.WORD_HELP, posLangue)
 
     End Function
 
 
     Public Shared Function GetDialogFindReplaceTitle(ByVal posLangue As Integer) As String
 
-        Return GetLocalResource(My.Resources.CommonResources.DIALOG_FINDREPLACE_TITLE, posLangue)
+        Return GetLocalResource(AssignedUnits.My.Resources.CommonResources.DIALOG_FINDREPLACE_TITLE, posLangue)
 
     End Function
 
     Public Shared Function GetLastAction(ByVal posLangue As Integer) As String
 
-        Return GetLocalResource(My.Resources.CommonResources.TOOL_LASTACTION_NAME, posLangue)
+        Return GetLocalResource(AssignedUnits.My.Resources.CommonResources.TOOL_LASTACTION_NAME, posLangue)
 
     End Function
 
     Public Shared Function GetCantUndoTool(ByVal posLangue As Integer) As String
 
-        Return GetLocalResource(My.Resources.CommonResources.TOOL_CANTUNDO_NAME, posLangue)
+        Return GetLocalResource(AssignedUnits.My.Resources.CommonResources.TOOL_CANTUNDO_NAME, posLangue)
 
     End Function
 
     Public Shared Function GetNewDocumentName(ByVal posLangue As Integer) As String
 
-        Return GetLocalResource(My.Resources.CommonResources.DOCUMENT_NEW_DOCUMENT_NAME, posLangue)
+        Return GetLocalResource(AssignedUnits.My.Resources.CommonResources.DOCUMENT_NEW_DOCUMENT_NAME, posLangue)
 
     End Function
 

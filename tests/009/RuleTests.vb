@@ -1,0 +1,102 @@
+' The rules part 009's AUs rest on: PreInit's checks of Word 2013, a phase's error and its number,
+' the user's settings that TestComplete gives back, the PreTest checks and the component's paths.
+Imports Microsoft.Office.Interop.Word
+Imports Microsoft.Win32
+Imports TelbeFen.Mediaplus.Components.Office.V2013.Word.Component
+
+Public Class RuleTests
+
+    Private Shared Function StartEnvelope(run As WordRun, ParamArray keyValues As String()) As Object
+        run.SetAUStrings("AU3x6705", {"File_SourceName_1", "Envelope.docx", "File_DestinationName_1", "Envelope.docx", "Var_EnvelopeEmptyLine", "False"}.Concat(keyValues).ToArray())
+        Return run.Start(WordRun.Component, {"3x6705"}, "UseWait", "False")
+    End Function
+
+    <Fact>
+    Public Sub PreInit_StopsWhenWord2013IsMissingOrHasNeverRun()
+        Using run As New WordRun()
+            run.WritePracticeFile("Envelope.docx", "e01")
+            ComRegistry.ClassRegistry.Unregistered.Add("Word.Application.15")
+            Try
+                StartEnvelope(run)
+            Finally
+                ComRegistry.ClassRegistry.Unregistered.Remove("Word.Application.15")
+            End Try
+            Assert.Contains("AU 3x6705 PreInit: ShowDialogAndImmediateExit", run.Output.ToString())
+            Assert.Contains("Message [Warning] Word is missing", run.Output.ToString())
+            Assert.Empty(Application.Running)
+        End Using
+        Using run As New WordRun()
+            run.WritePracticeFile("Envelope.docx", "e01")
+            Registry.CurrentUser.DeleteSubKeyTree("Software\Microsoft\Office\15.0\Word")
+            StartEnvelope(run)
+            Assert.Contains("AU 3x6705 PreInit: ShowDialogAndImmediateExit", run.Output.ToString())
+            Assert.Contains("Message [Warning] Word was never started", run.Output.ToString())
+            Assert.Empty(Application.Running)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PhaseError_IsReportedWithItsErrorNumber()
+        Using run As New WordRun()
+            ' No practice file: Init can't copy it.
+            StartEnvelope(run)
+            Assert.Contains("AU 3x6705 PreInit: Ok", run.Output.ToString())
+            Assert.Contains("Exception: [22372326]", run.Output.ToString())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TestComplete_GivesBackTheSettingsPreInitSaved()
+        Using run As New WordRun()
+            run.WritePracticeFile("Envelope.docx", "e01")
+            Using key As RegistryKey = Registry.CurrentUser.CreateSubKey("Software\Microsoft\Office\15.0\Word\Options")
+                key.SetValue("SQLSecurityCheck", 1, RegistryValueKind.DWord)
+            End Using
+            Dim manager = StartEnvelope(run)
+            Assert.Equal("0", Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\15.0\Word\Options").GetValue("SQLSecurityCheck").ToString())
+            Dim address As String = run.Word.UserAddress
+            run.Word.UserAddress = "JALRALOR"
+            manager.TestCurrentAU()
+            Assert.Contains("AU 3x6705 TestComplete: Ok", run.Output.ToString())
+            Assert.Equal("1", Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\15.0\Word\Options").GetValue("SQLSecurityCheck").ToString())
+            Assert.Equal(address, run.Word.UserAddress)
+            ' The exercise's files are gone from the working folder.
+            Assert.Empty(Directory.GetFiles(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.Personal), "JALRALOR Exercise")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PreTest_AsksForPrintLayoutAndTheExercisesBookmarks()
+        Using run As New WordRun()
+            run.WritePracticeFile("Envelope.docx")
+            Dim manager = StartEnvelope(run, "General_Message_AN", "Go back to print layout", "General_Message_D", "The exercise was changed: start again")
+            run.Word.ActiveWindow.View.Type = WdViewType.wdOutlineView
+            Assert.False(manager.TestCurrentAU())
+            Assert.Contains("AU 3x6705 PreTest: ShowDialogAndWaitForManualAction", run.Output.ToString())
+            Assert.Contains("Message [Warning] Go back to print layout", run.Output.ToString())
+            run.Word.ActiveWindow.View.Type = WdViewType.wdPrintView
+            ' The practice file has lost its bookmark e01.
+            manager.TestCurrentAU()
+            Assert.Contains("AU 3x6705 PreTest: ShowDialogAndStartAgain", run.Output.ToString())
+            Assert.Contains("Message [Warning] The exercise was changed: start again", run.Output.ToString())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Paths_FollowTheDocumentsFolderAndWord2013sTemplatesOption()
+        Using run As New WordRun()
+            TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager.ResourceFolder = run.ResourceFolder
+            Dim resources As New TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager("AU3x6705", WordRun.Component)
+            Dim paths As New Paths()
+            Dim documents As String = Environment.GetFolderPath(Environment.SpecialFolder.Personal)
+            Assert.Equal(Path.Combine(documents, "JALRALOR Exercise", "Envelope.docx"), paths.WorkingFile(resources, "Envelope.docx"))
+            Assert.Equal(Path.Combine(documents, "Custom Office Templates", "JALRALOR"), paths(resources, False))
+            Using key As RegistryKey = Registry.CurrentUser.CreateSubKey("Software\Microsoft\Office\15.0\Word\Options")
+                key.SetValue("PersonalTemplates", run.Folder)
+            End Using
+            Assert.Equal(Path.Combine(run.Folder, "JALRALOR"), paths(resources))
+            Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\15.0\Word\Options", True).DeleteValue("PersonalTemplates")
+        End Using
+    End Sub
+
+End Class

@@ -108,19 +108,19 @@ Class AU7x8106
             'Initialization of the Assigned Unit
             result = My.Component.PreInit.initAU(Me.Resources)
             'Is Assigned Unit initialized
-            If result.ReadyState <> EnuReadyState.READY Then
+            If result.ReadyState <> EnuReadyState.Ok Then
                 Return result
             End If
 
             'Is the application one of the installed applications 
             result = My.Component.PreInit.IsValidApplication()
-            If result.ReadyState <> EnuReadyState.READY Then
+            If result.ReadyState <> EnuReadyState.Ok Then
                 Return result
             End If
 
             'Is the dialog box closed
             result = My.Component.PreInit.IsDialogBoxClosed()
-            If result.ReadyState <> EnuReadyState.READY Then
+            If result.ReadyState <> EnuReadyState.Ok Then
                 Return result
             End If
 
@@ -130,12 +130,12 @@ Class AU7x8106
             ' The registry values are saved before the common tasks run, so they capture the
             ' user's state before this unit changes anything.
             result = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Paths)
-            If result.ReadyState <> EnuReadyState.READY Then
+            If result.ReadyState <> EnuReadyState.Ok Then
                 Return result
             End If
 
             result = My.Component.PreInit.isCorrectAccount()
-            If result.ReadyState <> EnuReadyState.READY Then
+            If result.ReadyState <> EnuReadyState.Ok Then
                 Return result
             End If
 
@@ -147,7 +147,7 @@ Class AU7x8106
             commonTools.displayExplorer(OutlookInterop.OlDefaultFolders.olFolderInbox, OutlookInterop.OlWindowState.olMaximized)
 
             result = My.Component.PreInit.FinalTasks
-            If result.ReadyState <> EnuReadyState.READY Then
+            If result.ReadyState <> EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return result
             End If
@@ -187,7 +187,7 @@ Class AU7x8106
             Dim result2 As ReadyState
 
             result2 = My.Component.Init.CommonTasks
-            If result2.ReadyState <> EnuReadyState.READY Then
+            If result2.ReadyState <> EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "Init")
                 Return result2
             End If
@@ -240,7 +240,7 @@ Class AU7x8106
             ' If the common tasks are not READY, the registry, the dictionary and the message
             ' are left untouched.
             result = My.Component.InitComplete.CommonTasks
-            If result.ReadyState <> EnuReadyState.READY Then
+            If result.ReadyState <> EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "InitComplete")
                 Return result
             End If
@@ -284,7 +284,7 @@ Class AU7x8106
             My.Component.ApplicationManager.ActiveInspectorHandle = dialogBoxTools.findHwndWindow(oMail.GetInspector.Caption, "rctrl_renwnd32")
 
             result = My.Component.InitComplete.FinalTasks(True)
-            If result.ReadyState <> EnuReadyState.READY Then
+            If result.ReadyState <> EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "InitComplete")
                 Return result
             End If
@@ -326,12 +326,12 @@ Class AU7x8106
             Dim result As ReadyState
 
             result = My.Component.PreTest.CommonTasks()
-            If result.ReadyState <> EnuReadyState.READY Then
+            If result.ReadyState <> EnuReadyState.Ok Then
                 Return result
             End If
 
             result = My.Component.PreTest.hasExplorer
-            If result.ReadyState <> EnuReadyState.READY Then
+            If result.ReadyState <> EnuReadyState.Ok Then
                 Return result
             End If
 
@@ -344,21 +344,21 @@ Class AU7x8106
             ' getObjectTaggedFromInspector may return Nothing. isObjectOpened is checked
             ' before oMail is dereferenced.
             result = My.Component.PreTest.isObjectOpened(oMail)
-            If result.ReadyState <> EnuReadyState.READY Then
+            If result.ReadyState <> EnuReadyState.Ok Then
                 Return result
             End If
 
             ' The message counts as ready only if the template's bookmarks t01, s01 and s02
             ' are present in the Word body.
             result = My.Component.PreTest.BookmarkExists(oMail.GetInspector.WordEditor, New String() {"t01", "s01", "s02"})
-            If result.ReadyState <> EnuReadyState.READY Then
+            If result.ReadyState <> EnuReadyState.Ok Then
                 Return result
             End If
 
             oMail.GetInspector.WindowState = OutlookInterop.OlWindowState.olMaximized
 
             result = My.Component.PreTest.FinalTasks
-            If result.ReadyState <> EnuReadyState.READY Then
+            If result.ReadyState <> EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return result
             End If
@@ -398,11 +398,11 @@ Class AU7x8106
             Dim result As ReadyState
 
             result = My.Component.TestComplete.CommonTasks()
-            If result.ReadyState <> EnuReadyState.READY Then
+            If result.ReadyState <> EnuReadyState.Ok Then
                 ' When the common tasks fail, the user's registry values are still restored
                 ' unless the state is UNKNOWN. The message and the dictionary changes are left
                 ' as they are in that case.
-                If result.ReadyState <> EnuReadyState.UNKNOWN Then
+                If result.ReadyState <> EnuReadyState.Ok Then
                     My.Component.TestComplete.RestoreRegistryValues(userParams)
                 End If
                 Return result
@@ -434,7 +434,7 @@ Class AU7x8106
             result = My.Component.TestComplete.FinalTasks(Paths)
             ' When the final tasks are not READY, this returns without closing the
             ' application.
-            If result.ReadyState <> EnuReadyState.READY Then
+            If result.ReadyState <> EnuReadyState.Ok Then
                 Return result
             End If
             'Application closing 

@@ -53,25 +53,25 @@ Friend Class AU7x8107
         Try
             'Check if graphic interface is available
             Dim rdsInitAU = My.Component.PreInit.initAU(Resources)
-            If rdsInitAU.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If rdsInitAU.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return rdsInitAU
             End If
 
             Dim rdsValidApplication = My.Component.PreInit.IsValidApplication()
-            If rdsValidApplication.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return rdsValidApplication
+            If rdsValidApplication.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return rdsValidApplication
             Dim rdsDialogBoxClosed = My.Component.PreInit.IsDialogBoxClosed()
-            If rdsDialogBoxClosed.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return rdsDialogBoxClosed
+            If rdsDialogBoxClosed.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return rdsDialogBoxClosed
 
             'Save registry, parameters or preferences
             My.Component.PreInit.SaveRegistryValues(userParameters)
 
             'Make commont tasks for testing
             Dim rdsCommonTasks = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Paths)
-            If rdsCommonTasks.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return rdsCommonTasks
+            If rdsCommonTasks.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return rdsCommonTasks
 
             'Check if correct account is available
             Dim rdsCheckAccount = My.Component.PreInit.isCorrectAccount()
-            If rdsCheckAccount.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return rdsCheckAccount
+            If rdsCheckAccount.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return rdsCheckAccount
 
             'Save inital parameters user 
             My.Component.PreInit.SaveParamUser(userParameters)
@@ -80,7 +80,7 @@ Friend Class AU7x8107
             common.displayExplorer(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderInbox, Microsoft.Office.Interop.Outlook.OlWindowState.olMaximized)
 
             Dim rdsFinalTasks = My.Component.PreInit.FinalTasks()
-            If rdsFinalTasks.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If rdsFinalTasks.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return rdsFinalTasks
             End If
@@ -110,7 +110,7 @@ Friend Class AU7x8107
         Try
             'Make common tasks
             Dim rdsCommons As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.Init.CommonTasks()
-            If rdsCommons.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If rdsCommons.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
                 Return rdsCommons
             End If
@@ -154,7 +154,7 @@ Friend Class AU7x8107
         Try
             'Commun Task InitComplete
             Dim rdsInitComplete As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.InitComplete.CommonTasks()
-            If rdsInitComplete.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If rdsInitComplete.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return rdsInitComplete
             End If
@@ -178,7 +178,7 @@ Friend Class AU7x8107
             ApplicationManager.ActiveInspectorHandle = dialogBox.findHwndWindow(newObjectItem.GetInspector.Caption, "rctrl_renwnd32")
 
             rdsInitComplete = My.Component.InitComplete.FinalTasks(True)
-            If rdsInitComplete.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If rdsInitComplete.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return rdsInitComplete
             End If
@@ -216,25 +216,25 @@ Friend Class AU7x8107
         Try
             'Commun Task InitComplete
             rds = My.Component.PreTest.CommonTasks()
-            If rds.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If rds.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return rds
             End If
             rds = My.Component.PreTest.hasExplorer()
-            If rds.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If rds.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return rds
             End If
             ' Outlook is activated before searching the inspectors for the tagged mail.
             ApplicationManager.Activate(False)
             item = common.getObjectTaggedFromInspector("JALRALOR", Microsoft.Office.Interop.Outlook.OlItemType.olMailItem)
             rds = My.Component.PreTest.isObjectOpened(item)
-            If rds.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If rds.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return rds
             End If
             ' item is used only after isObjectOpened has reported Ready for it.
             item.GetInspector.WindowState = Microsoft.Office.Interop.Outlook.OlWindowState.olMaximized
 
             rds = My.Component.PreTest.FinalTasks()
-            If rds.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If rds.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return rds
             End If
@@ -283,7 +283,7 @@ Friend Class AU7x8107
             If [handles].Count = 0 Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             ' List.Find returns IntPtr.Zero when no handle matches, and the checks below rely
             ' on that.
@@ -298,7 +298,7 @@ Friend Class AU7x8107
 
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' The chosen box is brought to the front before the result is returned.
@@ -317,7 +317,7 @@ Friend Class AU7x8107
             Throw writeExcp
         End Try
         TraceHelp.FinTrace(Me.GetType().ToString(), "Test")
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     '''<summary>
@@ -331,10 +331,10 @@ Friend Class AU7x8107
             ' This step runs before any item or dialog cleanup, and a non-Ready result skips
             ' all of it.
             Dim rds As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks()
-            If rds.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If rds.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Registry values are restored for any non-Ready state except Error. On Error
                 ' they are left as they are.
-                If rds.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Error Then
+                If rds.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
                 Return rds
@@ -362,7 +362,7 @@ Friend Class AU7x8107
 
             rds = My.Component.TestComplete.FinalTasks(Paths)
             ' A non-Ready final state is returned without calling the base TestComplete.
-            If rds.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return rds
+            If rds.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return rds
         Catch winAppExcp As Common.Exceptions.WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
             Throw

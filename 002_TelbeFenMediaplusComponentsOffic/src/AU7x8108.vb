@@ -58,22 +58,22 @@ Friend Class AU7x8108
     ''' Phase de pré-init de l'AU
     ''' </summary>
     ''' <returns>Un ReadyState indiquant si l'on peut executer la phase d'initialisation</returns>
-    Public Overrides Function PreInit() As AssignedUnit.ReadyState
+    Public Overrides Function PreInit() As ReadyState
         TraceHelp.DebutTrace(Me.GetType.ToString(), "PreInit")
 
         Try
 
 #Region "Tasks 00 : Initialisation des RessourceManager"
-            Dim rs As New AssignedUnit.ReadyState
-            rs = My.Component.PreInit.initAU(Resources) : If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then Return rs
+            Dim rs As New ReadyState
+            rs = My.Component.PreInit.initAU(Resources) : If rs.ReadyState <> ReadyState.EnuReadyState.OK Then Return rs
 #End Region
 
 #Region "Tasks 01: Ouverture de l'application"
-            rs = My.Component.PreInit.IsValidApplication() : If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then Return rs
+            rs = My.Component.PreInit.IsValidApplication() : If rs.ReadyState <> ReadyState.EnuReadyState.OK Then Return rs
 #End Region
 
 #Region "Tasks 02: Contrôle qu'aucun Dialogbox soit ouverte"
-            rs = My.Component.PreInit.IsDialogBoxClosed() : If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then Return rs
+            rs = My.Component.PreInit.IsDialogBoxClosed() : If rs.ReadyState <> ReadyState.EnuReadyState.OK Then Return rs
 #End Region
 #Region "Tasks 03 : Sauvegarde des valeurs de la Base de Registre AU et USER"
             ' The registry and user values are saved here before any setting changes. TestComplete
@@ -81,11 +81,11 @@ Friend Class AU7x8108
             My.Component.PreInit.SaveRegistryValues(userParameters)
 #End Region
 #Region "Tasks 04 : Tâches communes"
-            rs = My.Component.PreInit.CommonTasks(Resources.AuResources.ApplicationProcessName, Paths) : If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then Return rs
+            rs = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Paths) : If rs.ReadyState <> ReadyState.EnuReadyState.OK Then Return rs
 #End Region
 
 #Region "Tasks 05 : Vérification du bon profil utilisateur"
-            rs = My.Component.PreInit.isCorrectAccount() : If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then Return rs
+            rs = My.Component.PreInit.isCorrectAccount() : If rs.ReadyState <> ReadyState.EnuReadyState.OK Then Return rs
 #End Region
 #Region "Tasks 06 : Sauvegarde des valeurs concernant l'utilisateur connecté"
             My.Component.PreInit.SaveParamUser(userParameters)
@@ -94,10 +94,10 @@ Friend Class AU7x8108
 #Region "Tasks 08 : Affichage de l'explorateur"
             ' The inbox explorer is shown before FinalTasks runs, even though its task number is
             ' higher.
-            Common.displayExplorer(Outlook.OlDefaultFolders.olFolderInbox, Outlook.OlWindowState.olMaximized)
+            Common.displayExplorer(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderInbox, Microsoft.Office.Interop.Outlook.OlWindowState.olMaximized)
 #End Region
 #Region "Tasks 07 : Tâches de fin de la phase"
-            rs = My.Component.PreInit.FinalTasks() : If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit") : Return rs
+            rs = My.Component.PreInit.FinalTasks() : If rs.ReadyState <> ReadyState.EnuReadyState.OK Then TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit") : Return rs
 #End Region
 
 
@@ -128,34 +128,34 @@ Friend Class AU7x8108
     ''' Phase d'initialisation de l'AU (appelé pour chaque utilisateur virtuel)
     ''' </summary>
     ''' <returns>Un ReadyState indiquant si l'on peut commencer la phase de test de l'AU</returns>
-    Public Overrides Function Init() As AssignedUnit.ReadyState
+    Public Overrides Function Init() As ReadyState
         TraceHelp.DebutTrace(Me.GetType.ToString(), "Init")
-        Dim fi As Component.FileInfos
+        Dim fi As Client.Plugin.Base.Component.FileInfos
 
         Try
-            Dim rs As New AssignedUnit.ReadyState
+            Dim rs As New ReadyState
 
 #Region "Tasks 00 : Tâches communes"
-            rs = My.Component.Init.CommonTasks() : If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then TraceHelp.FinTrace(Me.GetType.ToString(), "Init") : Return rs
+            rs = My.Component.Init.CommonTasks() : If rs.ReadyState <> ReadyState.EnuReadyState.OK Then TraceHelp.FinTrace(Me.GetType.ToString(), "Init") : Return rs
 #End Region
 
 #Region "Tasks 01 : Déplace le fichier dans le répertoire de travail"
 
             ' Both practice files are copied in one call. Each FileInfos entry pairs a source name
             ' from SourceFilePath with its destination name in Workingfolder.
-            Dim fis As New Component.FolderInfos With {.SourceFolder = Paths.SourceFilePath, .DestinationFolder = Paths.Workingfolder}
-            fi = New Component.FileInfos(Resources.AuResources.GetStringValue("File_SourceName_1"), Resources.AuResources.GetStringValue("File_DestinationName_1"))
+            Dim fis As New Client.Plugin.Base.Component.FolderInfos With {.SourceFolder = Paths.SourceFilePath, .DestinationFolder = Paths.Workingfolder}
+            fi = New Client.Plugin.Base.Component.FileInfos(My.Component.Resources.AuResources.GetStringValue("File_SourceName_1"), My.Component.Resources.AuResources.GetStringValue("File_DestinationName_1"))
 
 
             fis.FileInfosList.Add(fi)
 
-            fi = New Component.FileInfos(Resources.AuResources.GetStringValue("File_SourceName_2"), Resources.AuResources.GetStringValue("File_DestinationName_2"))
+            fi = New Client.Plugin.Base.Component.FileInfos(My.Component.Resources.AuResources.GetStringValue("File_SourceName_2"), My.Component.Resources.AuResources.GetStringValue("File_DestinationName_2"))
             fis.FileInfosList.Add(fi)
 
 
-            Component.FileSystem.FileCopy(fis, False)
+            Client.Plugin.Base.Component.FileSystem.FileCopy(fis, False)
 
-            Common.displayFolder(ApplicationManager.Application.ActiveExplorer.CurrentFolder)
+            Common.displayFolder(My.Component.ApplicationManager.Application.ActiveExplorer.CurrentFolder)
 #End Region
 
 #Region "Tasks 02 : Tâches de finalisation"
@@ -186,27 +186,27 @@ Friend Class AU7x8108
     ''' Phase d'initCompletefinale de l'AU
     ''' </summary>
     ''' <returns>Un ReadyState indiquant si l'on peut commencer la phase de préTest de l'AU</returns>
-    Public Overrides Function InitComplete() As AssignedUnit.ReadyState
-        Dim mi As Outlook.MailItem = Nothing
+    Public Overrides Function InitComplete() As ReadyState
+        Dim mi As Microsoft.Office.Interop.Outlook.MailItem = Nothing
         TraceHelp.DebutTrace(Me.GetType.ToString(), "InitComplete")
 
         Try
             Dim rs As New ReadyState
 
 #Region "Tasks 00 : Tâches communes"
-            rs = My.Component.InitComplete.CommonTasks : If (rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK) Then TraceHelp.FinTrace(Me.GetType.ToString(), "InitComplete") : Return rs
+            rs = My.Component.InitComplete.CommonTasks : If (rs.ReadyState <> ReadyState.EnuReadyState.OK) Then TraceHelp.FinTrace(Me.GetType.ToString(), "InitComplete") : Return rs
 #End Region
 
 #Region "Tasks 01 : Tâches spécifiques"
 
-            mi = ApplicationManager.Application.CreateItem(Outlook.OlItemType.olMailItem)
-            mi.Body = Resources.AuResources.GetStringValue("var_mailbody")
-            mi.Subject = Resources.AuResources.GetStringValue("var_subject")
-            mi.To = jalralorManager.getUserNames(Resources.AuResources.GetStringValue("mail-5_property_from"))
+            mi = My.Component.ApplicationManager.Application.CreateItem(Microsoft.Office.Interop.Outlook.OlItemType.olMailItem)
+            mi.Body = My.Component.Resources.AuResources.GetStringValue("var_mailbody")
+            mi.Subject = My.Component.Resources.AuResources.GetStringValue("var_subject")
+            mi.To = jalralorManager.getUserNames(My.Component.Resources.AuResources.GetStringValue("mail-5_property_from"))
             ' This user property tags the draft. PreTest, Test and TestComplete find the mail
             ' again through getObjectTaggedFromInspector with this same tag, so the three names
             ' must stay identical.
-            mi.UserProperties.Add("JALRALOR", Outlook.OlUserPropertyType.olText)
+            mi.UserProperties.Add("JALRALOR", Microsoft.Office.Interop.Outlook.OlUserPropertyType.olText)
             ' The item is saved before EntryID is read, because Outlook assigns an EntryID only to
             ' a saved item. TestComplete uses entryId to find and delete the draft.
             mi.Save()
@@ -214,17 +214,17 @@ Friend Class AU7x8108
 
             mi.Display()
             mi.GetInspector.Activate()
-            mi.GetInspector.WindowState = Outlook.OlWindowState.olMaximized
+            mi.GetInspector.WindowState = Microsoft.Office.Interop.Outlook.OlWindowState.olMaximized
 
 
             ' The handle of the window of class rctrl_renwnd32 whose caption matches the draft's
             ' inspector is stored for use by later phases.
-            ApplicationManager.ActiveInspectorHandle = dialogBox.findHwndWindow(mi.GetInspector.Caption, "rctrl_renwnd32")
+            My.Component.ApplicationManager.ActiveInspectorHandle = dialogBox.findHwndWindow(mi.GetInspector.Caption, "rctrl_renwnd32")
 
 #End Region
 
 #Region "Tasks 02 : Tâches de finalisation"
-            rs = My.Component.InitComplete.FinalTasks(True) : If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then TraceHelp.FinTrace(Me.GetType.ToString(), "InitComplete") : Return rs
+            rs = My.Component.InitComplete.FinalTasks(True) : If rs.ReadyState <> ReadyState.EnuReadyState.OK Then TraceHelp.FinTrace(Me.GetType.ToString(), "InitComplete") : Return rs
 #End Region
 
             ' This loop deletes Windows recent-file entries whose names contain either destination
@@ -285,39 +285,39 @@ Friend Class AU7x8108
     ''' Initialise toutes les variables nécessaires à la phase '!'Test' (déclaration, initialisation et édition)
     ''' </summary>
     ''' <returns>Un ReadyState indiquant si le test de l'AU peut etre déroulé</returns>
-    Public Overrides Function PreTest() As AssignedUnit.ReadyState
-        Dim mi As Outlook.MailItem = Nothing
+    Public Overrides Function PreTest() As ReadyState
+        Dim mi As Microsoft.Office.Interop.Outlook.MailItem = Nothing
         TraceHelp.DebutTrace(Me.GetType.ToString(), "PreTest")
 
         Try
-            Dim rs As New AssignedUnit.ReadyState
+            Dim rs As New ReadyState
 
 #Region "Tasks 00 : Tâches communes"
-            rs = My.Component.PreTest.CommonTasks : If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then Return rs
+            rs = My.Component.PreTest.CommonTasks : If rs.ReadyState <> ReadyState.EnuReadyState.OK Then Return rs
 #End Region
 
 #Region "Tasks 01 : Opération rs sur Récepteur"
 
 #Region "Tasks 01.1 : contrôler qu'aucun Explorer / Inspector ne soit ouvert"
-            rs = My.Component.PreTest.hasExplorer : If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then Return rs
+            rs = My.Component.PreTest.hasExplorer : If rs.ReadyState <> ReadyState.EnuReadyState.OK Then Return rs
 
 #End Region
 
 #Region "Tasks 01.2 : Contrôler qu'un seul mail soit ouvert"
             ' PreTest proceeds only if isObjectOpened accepts the tagged draft. Its inspector is
             ' used only after that check.
-            ApplicationManager.Activate(False)
-            mi = common.getObjectTaggedFromInspector("JALRALOR", Outlook.OlItemType.olMailItem)
-            rs = My.Component.PreTest.isObjectOpened(mi) : If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then Return rs
+            My.Component.ApplicationManager.Activate(False)
+            mi = common.getObjectTaggedFromInspector("JALRALOR", Microsoft.Office.Interop.Outlook.OlItemType.olMailItem)
+            rs = My.Component.PreTest.isObjectOpened(mi) : If rs.ReadyState <> ReadyState.EnuReadyState.OK Then Return rs
             mi.GetInspector.Activate()
-            mi.GetInspector.WindowState = Outlook.OlWindowState.olMaximized
+            mi.GetInspector.WindowState = Microsoft.Office.Interop.Outlook.OlWindowState.olMaximized
 
 
 #End Region
 #End Region
 
 #Region "Tasks 02 : Tâches de finalisation"
-            rs = My.Component.PreTest.FinalTasks() : If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest") : Return rs
+            rs = My.Component.PreTest.FinalTasks() : If rs.ReadyState <> ReadyState.EnuReadyState.OK Then TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest") : Return rs
 #End Region
 
         Catch ex As WindowsApplicationException
@@ -344,14 +344,14 @@ Friend Class AU7x8108
     ''' Vérifie la pièce jointe du mail, renseigne l'objet Result par rapport au succés ou echec. 
     ''' </summary>
     ''' <returns>Un ReadyState indiquant si l'on peut dérouler le test de l'AU</returns>
-    Public Overrides Function Test(ByRef result As AssignedUnit.Result) As AssignedUnit.ReadyState
-        Dim mi As Outlook.MailItem = Nothing
+    Public Overrides Function Test(ByRef result As AssignedUnit.Result) As ReadyState
+        Dim mi As Microsoft.Office.Interop.Outlook.MailItem = Nothing
 
         TraceHelp.DebutTrace(Me.GetType.ToString(), "Test")
         result = New AssignedUnit.[Result]()
         Try
 
-            mi = common.getObjectTaggedFromInspector("JALRALOR", Outlook.OlItemType.olMailItem)
+            mi = common.getObjectTaggedFromInspector("JALRALOR", Microsoft.Office.Interop.Outlook.OlItemType.olMailItem)
 
 
             ' The checks run in a fixed order: no attachment, then too many, then the wrong file.
@@ -360,13 +360,13 @@ Friend Class AU7x8108
             ' error.
             If mi.Attachments.Count = 0 Then
                 result.Score = 0
-                result.Message = Resources.AuResources.GetStringValue("Html_Response_SRF")
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
                 Return New ReadyState(ReadyState.EnuReadyState.OK)
             End If
 
             If mi.Attachments.Count > 1 Then
                 result.Score = 0
-                result.Message = Resources.AuResources.GetStringValue("Html_Response_B")
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 Return New ReadyState(ReadyState.EnuReadyState.OK)
             End If
 
@@ -374,16 +374,16 @@ Friend Class AU7x8108
             ' Outlook's Attachments collection is 1-based, so index 1 is the only attachment once
             ' the two checks above have ruled out a count of 0 or more than 1. The comparison
             ' ignores case, so "Report.XLSX" matches a resource value of "report.xlsx".
-            If mi.Attachments(1).FileName.ToLower <> Resources.AuResources.GetStringValue("File_DestinationName_1").ToLower Then
+            If mi.Attachments(1).FileName.ToLower <> My.Component.Resources.AuResources.GetStringValue("File_DestinationName_1").ToLower Then
                 result.Score = 0
-                result.Message = Resources.AuResources.GetStringValue("Html_Response_A")
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
                 Return New ReadyState(ReadyState.EnuReadyState.OK)
             End If
 
             ' 100 is reached only when there is exactly one attachment and its name equals
             ' File_DestinationName_1, the first file copied into the working folder in Init.
             result.Score = 100
-            result.Message = Resources.AuResources.HtmlWellDone
+            result.Message = My.Component.Resources.AuResources.HtmlWellDone
 
         Catch ex As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString(), "Test")
@@ -410,19 +410,19 @@ Friend Class AU7x8108
     ''' Tâches de fin de l'AU
     ''' </summary>
     ''' <returns>Un ReadyState sur la réussite des tâches de fin</returns>
-    Public Overrides Function TestComplete() As AssignedUnit.ReadyState
-        Dim mi As Outlook.MailItem = Nothing
+    Public Overrides Function TestComplete() As ReadyState
+        Dim mi As Microsoft.Office.Interop.Outlook.MailItem = Nothing
         TraceHelp.DebutTrace(Me.GetType.ToString(), "TestComplete")
 
         Try
-            Dim rs As New AssignedUnit.ReadyState
+            Dim rs As New ReadyState
 
 #Region "Tasks 00 : Tâches communes"
             rs = My.Component.TestComplete.CommonTasks
-            If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If rs.ReadyState <> ReadyState.EnuReadyState.OK Then
                 ' If CommonTasks fails, the registry values saved in PreInit are still restored,
                 ' except when the state is NoDisplay.
-                If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.NoDisplay Then My.Component.TestComplete.RestoreRegistryValues(userParameters)
+                If rs.ReadyState <> ReadyState.EnuReadyState.Ko Then My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 Return rs
             End If
 #End Region
@@ -434,17 +434,17 @@ Friend Class AU7x8108
 #Region "Tasks 02 : Fermer les fichiers MS Office"
             ' CloseFile receives the file name without its extension, together with the
             ' application that holds it open.
-            rs = My.Component.TestComplete.CloseFile(Resources.AuResources.GetStringValue("File_DestinationName_1").Replace(".xlsx", ""), "EXCEL") : If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then Return rs
-            rs = My.Component.TestComplete.CloseFile(Resources.AuResources.GetStringValue("File_DestinationName_2").Replace(".docx", ""), "WORD") : If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then Return rs
+            rs = My.Component.TestComplete.CloseFile(My.Component.Resources.AuResources.GetStringValue("File_DestinationName_1").Replace(".xlsx", ""), "EXCEL") : If rs.ReadyState <> ReadyState.EnuReadyState.OK Then Return rs
+            rs = My.Component.TestComplete.CloseFile(My.Component.Resources.AuResources.GetStringValue("File_DestinationName_2").Replace(".docx", ""), "WORD") : If rs.ReadyState <> ReadyState.EnuReadyState.OK Then Return rs
 #End Region
 
 #Region "Tasks 03 : Fermeture de Outlook"
-            mi = common.getObjectTaggedFromInspector("JALRALOR", Outlook.OlItemType.olMailItem)
+            mi = common.getObjectTaggedFromInspector("JALRALOR", Microsoft.Office.Interop.Outlook.OlItemType.olMailItem)
             ' The open draft is closed with olDiscard, so unsaved edits, including any attachment,
             ' are dropped. The saved copy is then fetched by entryId from the Drafts store and
             ' deleted.
-            If Not mi Is Nothing Then mi.Close(Outlook.OlInspectorClose.olDiscard)
-            mi = common.getItemFromId(entryId, ApplicationManager.Application.GetNamespace("MAPI").GetDefaultFolder(Outlook.OlDefaultFolders.olFolderDrafts).StoreID)
+            If Not mi Is Nothing Then mi.Close(Microsoft.Office.Interop.Outlook.OlInspectorClose.olDiscard)
+            mi = common.getItemFromId(entryId, My.Component.ApplicationManager.Application.GetNamespace("MAPI").GetDefaultFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderDrafts).StoreID)
             jalralorManager.deleteCompleteItem(mi, "JALRALORMail108")
 #End Region
 
@@ -455,7 +455,7 @@ Friend Class AU7x8108
 #End Region
 
 #Region "Tasks 05 : Tâches de fin"
-            rs = My.Component.TestComplete.FinalTasks(Paths) : If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then Return rs
+            rs = My.Component.TestComplete.FinalTasks(Paths) : If rs.ReadyState <> ReadyState.EnuReadyState.OK Then Return rs
 #End Region
         Catch ex As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")

@@ -85,26 +85,26 @@ Friend Class AU7x8109
 
         Try
             Dim r = My.Component.PreInit.initAU(My.Component.Resources.AuResources)
-            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then Return r
+            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return r
 
             'Check de l'application
             r = My.Component.PreInit.IsValidApplication
-            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then Return r
+            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return r
 
             'Check si une boite de dialogue est ouverte
             r = My.Component.PreInit.IsDialogBoxClosed()
-            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then Return r
+            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return r
 
             '/ Enregistrement des valeurs de la base de registres.
             My.Component.PreInit.SaveRegistryValues(userParameters)
 
             'Enregistrement de divers paramétres
             r = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Paths)
-            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then Return r
+            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return r
 
             'Test du bon compte utilisateur
             r = My.Component.PreInit.isCorrectAccount
-            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then Return r
+            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return r
 
             ' Saved after the account check, so user parameters are only recorded for the
             ' expected account.
@@ -114,7 +114,7 @@ Friend Class AU7x8109
             common.displayExplorer(OlDefaultFolders.olFolderInbox, OlWindowState.olMaximized)
 
             r = My.Component.PreInit.FinalTasks
-            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return r
             End If
@@ -152,7 +152,7 @@ Friend Class AU7x8109
         Try
 
             Dim r = My.Component.Init.CommonTasks
-            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
                 Return r
             End If
@@ -211,7 +211,7 @@ Friend Class AU7x8109
         Try
 
             Dim r = My.Component.InitComplete.CommonTasks
-            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return r
             End If
@@ -223,7 +223,7 @@ Friend Class AU7x8109
             common.emptyTheFolder(Paths.Workingfolder)
 
             r = My.Component.InitComplete.FinalTasks(True)
-            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return r
             End If
@@ -261,11 +261,11 @@ Friend Class AU7x8109
         Try
 
             r = My.Component.PreTest.CommonTasks
-            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then Return r
+            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return r
 
             ''/ Test du lancement de l'interface Explorer.
             r = My.Component.PreTest.hasExplorer
-            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then Return r
+            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return r
 
             'activation
             My.Component.ApplicationManager.Activate(False)
@@ -273,19 +273,19 @@ Friend Class AU7x8109
             'test que le dossier JALRALOR existe
             jalralorView = jalralorManager.getJalralorExerciseFolder(OlDefaultFolders.olFolderInbox)
             r = My.Component.PreTest.FolderExists(jalralorView)
-            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then Return r
+            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return r
 
             '' Test du nombre d'éléments dans JALRALOR.
             r = My.Component.PreTest.isJalralorFolderNumberItemsCorrect(jalralorView)
-            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then Return r
+            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return r
 
             ' "mail-2" is the same item whose attachment name TestComplete reads from the
             ' "mail-2_property_fileattachment" resource.
             r = My.Component.PreTest.hasCorrectItemInFolder("mail-2", jalralorView, True)
-            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then Return r
+            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return r
 
             r = My.Component.PreTest.FinalTasks
-            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return r
             End If
@@ -329,7 +329,7 @@ Friend Class AU7x8109
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
 
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             Else
                 result.Score = 100
                 result.Message = My.Component.Resources.AuResources.HtmlWellDone
@@ -356,7 +356,7 @@ Friend Class AU7x8109
 
         ' Also reached after a score of 100. A score of 0 returns earlier with the same Ready
         ' state.
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -367,11 +367,11 @@ Friend Class AU7x8109
         Try
 
             Dim r = My.Component.TestComplete.CommonTasks
-            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' An Abort state returns without restoring anything. Any other non-Ready state
                 ' restores only the registry values and then returns, skipping
                 ' RestoreParamUser, the view deletion and FinalTasks.
-                If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Abort Then
+                If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     'restoration des valeurs de la base de registres.
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
@@ -387,7 +387,7 @@ Friend Class AU7x8109
             ' "Report.docx" becomes "Report", and that name is passed to CloseFile with
             ' "WORD".
             r = My.Component.TestComplete.CloseFile(My.Component.Resources.AuResources.GetStringValue(My.Component.Resources.AuResources.GetStringValue("mail-2_property_fileattachment")).Replace(".docx", ""), "WORD")
-            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return r
             End If
 
@@ -399,7 +399,7 @@ Friend Class AU7x8109
 
             'restore parameters touched during the installation
             r = My.Component.TestComplete.FinalTasks(Paths)
-            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return r
             End If
 

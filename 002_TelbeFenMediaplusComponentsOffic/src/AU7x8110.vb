@@ -18,7 +18,7 @@ Friend Class AU7x8110
 
     Private userParameters As UserParameters = New UserParameters()
     Private jalralorManager As JalralorFolderManager = New JalralorFolderManager()
-    Private common As Common = New Common()
+    Private common As Tools.Common = New Tools.Common()
     Private dialogBox As DialogBox = New DialogBox()
     Private mailSubject As String
 
@@ -69,25 +69,25 @@ Friend Class AU7x8110
             objReadyState = My.Component.PreInit.initAU(Resources)
             ' Each check returns the first state that is not Ready, and every later step is
             ' then skipped.
-            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return objReadyState
+            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return objReadyState
 
             objReadyState = My.Component.PreInit.IsValidApplication()
-            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return objReadyState
+            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return objReadyState
 
             objReadyState = My.Component.PreInit.IsDialogBoxClosed()
-            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return objReadyState
+            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return objReadyState
 
             ' Registry values saved here into userParameters are restored in TestComplete.
             My.Component.PreInit.SaveRegistryValues(userParameters)
 
             objReadyState = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Paths)
-            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return objReadyState
+            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return objReadyState
 
             ' The account type is stored before isCorrectAccount runs, and HtmlQuery also
             ' reads it to pick the question text.
             CType(pioResources, ResourceManager).DefaultStoreType = common.getCurrentAccountType
             objReadyState = My.Component.PreInit.isCorrectAccount
-            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return objReadyState
+            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return objReadyState
 
             ' User parameters saved here are restored by RestoreParamUser in TestComplete.
             My.Component.PreInit.SaveParamUser(userParameters)
@@ -95,7 +95,7 @@ Friend Class AU7x8110
             common.displayExplorer(OlDefaultFolders.olFolderInbox, OlWindowState.olMaximized)
 
             objReadyState = My.Component.PreInit.FinalTasks
-            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return objReadyState
             End If
@@ -127,7 +127,7 @@ Friend Class AU7x8110
         Try
 
             objReadyState = My.Component.Init.CommonTasks()
-            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "Init")
                 Return objReadyState
             End If
@@ -176,7 +176,7 @@ Friend Class AU7x8110
         TraceHelp.DebutTrace(Me.GetType().ToString, "InitComplete")
         Try
             objReadyState = My.Component.InitComplete.CommonTasks
-            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "InitComplete")
                 Return objReadyState
             End If
@@ -210,7 +210,7 @@ Friend Class AU7x8110
             common.emptyTheFolder(Paths.Workingfolder)
 
             objReadyState = My.Component.InitComplete.FinalTasks(True)
-            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "InitComplete")
                 Return objReadyState
             End If
@@ -237,10 +237,10 @@ Friend Class AU7x8110
         TraceHelp.DebutTrace(Me.GetType().ToString, "PreTest")
         Try
             objReadyState = My.Component.PreTest.CommonTasks()
-            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return objReadyState
+            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return objReadyState
 
             objReadyState = My.Component.PreTest.hasExplorer
-            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return objReadyState
+            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return objReadyState
 
             ' The mail client is brought forward before the exercise folder is checked.
             ApplicationManager.Activate(False)
@@ -248,23 +248,23 @@ Friend Class AU7x8110
             jalralorFolder = jalralorManager.getJalralorExerciseFolder(OlDefaultFolders.olFolderInbox)
 
             objReadyState = My.Component.PreTest.FolderExists(jalralorFolder)
-            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return objReadyState
+            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return objReadyState
 
             ' The folder must still hold the expected number of items before grading goes
             ' ahead.
             objReadyState = My.Component.PreTest.isJalralorFolderNumberItemsCorrect(jalralorFolder)
-            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return objReadyState
+            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return objReadyState
 
             ' The tag "mail-4" must match the one used in InitComplete to open the message.
             objReadyState = My.Component.PreTest.hasCorrectItemInFolder("mail-4", jalralorFolder, True)
-            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return objReadyState
+            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return objReadyState
 
             ' The account type is read again here, so Test grades against the account in use
             ' at test time rather than the one found in PreInit.
             CType(pioResources, ResourceManager).DefaultStoreType = common.getCurrentAccountType
 
             objReadyState = My.Component.PreTest.FinalTasks
-            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return objReadyState
             End If
@@ -296,10 +296,10 @@ Friend Class AU7x8110
             ' DefaultStoreType was set from the current account in PreInit and again in
             ' PreTest. With no account the learner gets the NoAccount message and a score of 0
             ' without any mail being checked.
-            If CType(pioResources, ResourceManager).DefaultStoreType = Common.enuAccountType.NoAccount Then
+            If CType(pioResources, ResourceManager).DefaultStoreType = Tools.Common.enuAccountType.None Then
                 result.Score = 0
                 result.Message = pioResources.GetStringValue("Html_Response_SRF_NoAccount")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             lstDraftMail = Me.getResponseMailFromInspector(mailSubject)
@@ -312,13 +312,13 @@ Friend Class AU7x8110
             If lstDraftMail.Count = 0 Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             If lstDraftMail.Count > 1 Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             draftMail = lstDraftMail(0)
@@ -340,7 +340,7 @@ Friend Class AU7x8110
 
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' The CC line must equal contact-4 exactly after the same normalization, so any
@@ -348,7 +348,7 @@ Friend Class AU7x8110
             If draftMail.CC Is Nothing OrElse draftMail.CC.ToLower.Replace(" ", "") <> My.Component.Resources.AuResources.GetStringValue("contact-4_property_name").ToLower.Replace(" ", "") Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             result.Score = 100
@@ -370,7 +370,7 @@ Friend Class AU7x8110
         End Try
 
         TraceHelp.FinTrace(Me.GetType().ToString, "Test")
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
 
@@ -381,10 +381,10 @@ Friend Class AU7x8110
             Dim objReadyState As Client.Plugin.Base.AssignedUnit.ReadyState
 
             objReadyState = My.Component.TestComplete.CommonTasks
-            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On Cancel nothing is restored. Any other non-Ready state restores only the
                 ' registry values, not the user parameters.
-                If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Cancel Then
+                If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
                 Return objReadyState
@@ -402,7 +402,7 @@ Friend Class AU7x8110
             My.Component.TestComplete.RestoreRegistryValues(userParameters)
 
             objReadyState = My.Component.TestComplete.FinalTasks(Paths)
-            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return objReadyState
+            If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return objReadyState
         Catch ex As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
             Throw
@@ -501,7 +501,7 @@ Friend Class AU7x8110
         ''' <summary>
         ''' Until PreInit or PreTest sets it, the account type is Exchange.
         ''' </summary>
-        Private eAccountType As Common.enuAccountType = Common.enuAccountType.Exchange
+        Private eAccountType As Tools.Common.enuAccountType = Tools.Common.enuAccountType.Exchange
 
         Public Sub New(ByVal typeName As String, ByVal resourceAssembly As System.Reflection.Assembly)
             MyBase.New(typeName, resourceAssembly)
@@ -513,7 +513,7 @@ Friend Class AU7x8110
         ''' </summary>
         Public Overrides ReadOnly Property HtmlQuery() As String
             Get
-                If DefaultStoreType = Common.enuAccountType.NoAccount Then
+                If DefaultStoreType = Tools.Common.enuAccountType.None Then
                     Return GetStringValue("Html_Query_NoAccount")
                 Else
                     Return GetStringValue("Html_Query")
@@ -521,11 +521,11 @@ Friend Class AU7x8110
             End Get
         End Property
 
-        Public Property DefaultStoreType() As Common.enuAccountType
+        Public Property DefaultStoreType() As Tools.Common.enuAccountType
             Get
                 Return eAccountType
             End Get
-            Set(ByVal value As Common.enuAccountType)
+            Set(ByVal value As Tools.Common.enuAccountType)
                 eAccountType = value
             End Set
         End Property

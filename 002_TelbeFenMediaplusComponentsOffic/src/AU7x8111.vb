@@ -70,21 +70,21 @@ Friend Class AU7x8111
 			readyState = My.Component.PreInit.initAU(Me.Resources)
 			' Each check returns as soon as it reports anything other than Ready, so later steps
 			' never run on a failed check.
-			If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then Return readyState
+			If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return readyState
 			readyState = My.Component.PreInit.IsValidApplication()
-			If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then Return readyState
+			If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return readyState
 			readyState = My.Component.PreInit.IsDialogBoxClosed()
-			If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then Return readyState
+			If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return readyState
 
 			' Saved before CommonTasks changes anything. TestComplete restores these values on
 			' every path except a CLOSE state.
 			My.Component.PreInit.SaveRegistryValues(userParameters)
 
 			readyState = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Paths)
-			If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then Return readyState
+			If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return readyState
 
 			readyState = My.Component.PreInit.isCorrectAccount()
-			If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then Return readyState
+			If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return readyState
 
 			' Paired with RestoreParamUser in TestComplete. It runs only once the application and
 			' account checks have passed.
@@ -92,7 +92,7 @@ Friend Class AU7x8111
 			common.displayExplorer(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderInbox, Ol.OlWindowState.olMaximized)
 
 			readyState = My.Component.PreInit.FinalTasks()
-			If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
 				Return readyState
 			End If
@@ -122,7 +122,7 @@ Friend Class AU7x8111
 		TraceHelp.DebutTrace(Me.GetType().ToString, "Init")
 		Try
 			readyState = My.Component.Init.CommonTasks
-			If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType().ToString, "Init")
 				Return readyState
 			End If
@@ -178,7 +178,7 @@ Friend Class AU7x8111
 		TraceHelp.DebutTrace(Me.GetType().ToString, "InitComplete")
 		Try
 			readyState = My.Component.InitComplete.CommonTasks()
-			If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType().ToString, "InitComplete")
 				Return readyState
 			End If
@@ -209,7 +209,7 @@ Friend Class AU7x8111
 			' message has been opened.
 			common.emptyTheFolder(Paths.Workingfolder)
 			readyState = My.Component.InitComplete.FinalTasks(True)
-			If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType().ToString, "InitComplete")
 				Return readyState
 			End If
@@ -241,9 +241,9 @@ Friend Class AU7x8111
 		Try
 
 			readyState = My.Component.PreTest.CommonTasks
-			If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then Return readyState
+			If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return readyState
 			readyState = My.Component.PreTest.hasExplorer()
-			If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then Return readyState
+			If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return readyState
 
 			My.Component.ApplicationManager.Activate(False)
 
@@ -251,15 +251,15 @@ Friend Class AU7x8111
 			' before Test may grade.
 			folder = jalralorManager.getJalralorExerciseFolder(ol.OlDefaultFolders.olFolderInbox)
 			readyState = My.Component.PreTest.FolderExists(folder)
-			If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then Return readyState
+			If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return readyState
 			readyState = My.Component.PreTest.isJalralorFolderNumberItemsCorrect(folder)
-			If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then Return readyState
+			If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return readyState
 			readyState = My.Component.PreTest.hasCorrectItemInFolder("mail-1", folder, True)
-			If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then Return readyState
+			If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return readyState
 
 
 			readyState = My.Component.PreTest.FinalTasks()
-			If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
 				Return readyState
 			End If
@@ -297,7 +297,7 @@ Friend Class AU7x8111
 			If mail Is Nothing Then
 				result.Score = 0
 				result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
-				Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+				Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 			End If
 			mail.GetInspector.Activate()
 
@@ -312,7 +312,7 @@ Friend Class AU7x8111
 					result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
 					' A failed grade also returns Ready. The loop stops at the first matching
 					' attachment.
-					Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+					Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 				End If
 			Next
 
@@ -335,7 +335,7 @@ Friend Class AU7x8111
 			mail = Nothing
 		End Try
 		TraceHelp.FinTrace(Me.GetType().ToString, "Test")
-		Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+		Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 	End Function
 #End Region
 
@@ -347,10 +347,10 @@ Friend Class AU7x8111
 
 
 			Dim readyState As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks
-			If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+			If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				' In the CLOSE state the registry values are left as they are. Every other
 				' non-ready state restores them before returning.
-				If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.CLOSE Then
+				If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ko Then
 					My.Component.TestComplete.RestoreRegistryValues(userParameters)
 				End If
 				Return readyState
@@ -367,7 +367,7 @@ Friend Class AU7x8111
 
 			readyState = My.Component.TestComplete.FinalTasks(Paths)
 
-			If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then Return readyState
+			If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return readyState
 
 		Catch ex As WindowsApplicationException
 			TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")

@@ -76,26 +76,26 @@ Class AU7x8112
 
         Try
             readyState = My.Component.PreInit.initAU(Me.Resources)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Sucess Then Return readyState
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return readyState
 
             readyState = My.Component.PreInit.IsValidApplication()
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Sucess Then Return readyState
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return readyState
 
             readyState = My.Component.PreInit.IsDialogBoxClosed()
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Sucess Then Return readyState
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return readyState
 
             ' Registry values are saved before any later check can stop the cycle, so
             ' TestComplete has something to restore.
             My.Component.PreInit.SaveRegistryValues(userParameters)
 
             readyState = My.Component.ApplicationManager.IsPrinterExist()
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Sucess Then Return readyState
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return readyState
 
             readyState = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Me.Paths)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Sucess Then Return readyState
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return readyState
 
             readyState = My.Component.PreInit.isCorrectAccount()
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Sucess Then Return readyState
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return readyState
 
             ' Saved before the explorer is shown and maximised below, so RestoreParamUser in
             ' TestComplete sees the settings as they were first.
@@ -104,7 +104,7 @@ Class AU7x8112
             common.displayExplorer(OlDefaultFolders.olFolderInbox, OlWindowState.olMaximized)
 
             readyState = My.Component.PreInit.FinalTasks()
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Sucess Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return readyState
             End If
@@ -139,7 +139,7 @@ Class AU7x8112
         Try
             'Tache a effectuer pour toutes les AU.
             readyState = My.Component.Init.CommonTasks()
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Sucess Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "Init")
                 Return readyState
             End If
@@ -194,7 +194,7 @@ Class AU7x8112
         Try
             'Tache a effectuer pour toutes les AU.
             readyState = My.Component.InitComplete.CommonTasks()
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Sucess Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "InitComplete")
                 Return readyState
             End If
@@ -204,7 +204,7 @@ Class AU7x8112
             common.emptyTheFolder(Paths.Workingfolder)
             'Tache complementaire spécifique a l'AU.
             readyState = My.Component.InitComplete.FinalTasks(True)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Sucess Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "InitComplete")
                 Return readyState
             End If
@@ -237,38 +237,38 @@ Class AU7x8112
         Try
 
             readyState = My.Component.ApplicationManager.IsPrinterExist()
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Sucess Then Return readyState
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return readyState
 
             readyState = My.Component.PreTest.CommonTasks()
 
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Sucess Then Return readyState
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return readyState
 
             readyState = My.Component.PreTest.hasExplorer()
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Sucess Then Return readyState
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return readyState
 
             ' The application is activated before ActiveExplorer is read, so the check runs
             ' against the window the learner sees.
             My.Component.ApplicationManager.Activate(False)
             readyState = My.Component.PreTest.hasCorrectExplorer(My.Component.ApplicationManager.Application.ActiveExplorer(), OlItemType.olMailItem)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Sucess Then Return readyState
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return readyState
 
             jalralorFolder = jalralorManager.getJalralorExerciseFolder(OlDefaultFolders.olFolderInbox)
             readyState = My.Component.PreTest.FolderExists(jalralorFolder)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Sucess Then Return readyState
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return readyState
 
             readyState = My.Component.PreTest.isFolderActive(jalralorFolder)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Sucess Then Return readyState
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return readyState
 
             ' The count and the "mail-2" item are checked before the test. A folder changed by
             ' hand stops the cycle here, not with a wrong score.
             readyState = My.Component.PreTest.isJalralorFolderNumberItemsCorrect(jalralorFolder)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Sucess Then Return readyState
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return readyState
 
             readyState = My.Component.PreTest.hasCorrectItemInFolder("mail-2", jalralorFolder, True)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Sucess Then Return readyState
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return readyState
 
             readyState = My.Component.PreTest.FinalTasks()
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Sucess Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return readyState
             End If
@@ -306,7 +306,7 @@ Class AU7x8112
             If isCorrectMailsSelected() = False Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Sucess)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ''Recuperation de la boite de dialogue contenant les options et verification de la présence de la case à cochée
@@ -316,18 +316,18 @@ Class AU7x8112
             If dialogboxHwndWindow.ToInt32() = 0 Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Sucess)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             If Not dialogBox.isMemoPrintStyle(dialogboxHwndWindow, My.Component.Resources.AuResources.GetStringValue("var_printStyle")) Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Sucess)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             If Not dialogBox.isCheckedOption(dialogboxHwndWindow, My.Component.Resources.AuResources.GetStringValue("var_attachmentCheckBox")) Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Sucess)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' 100 is given only when all four checks above have passed.
@@ -349,7 +349,7 @@ Class AU7x8112
         TraceHelp.FinTrace(Me.GetType.ToString(), "Test")
 
         ' The base Test is not called. The result set above is final.
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Sucess)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -361,10 +361,10 @@ Class AU7x8112
         Try
             'Tache a effectuer pour toutes les AU.
             ReadyState = My.Component.TestComplete.CommonTasks()
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Sucess Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Settings are restored even when the common tasks fail, except when the
                 ' player is to be closed.
-                If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success_CloseThePlayer Then My.Component.TestComplete.RestoreRegistryValues(userParameters)
+                If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 Return ReadyState
             End If
 
@@ -376,7 +376,7 @@ Class AU7x8112
 
             'Tache complementaire spécifique a l'AU.
             ReadyState = My.Component.TestComplete.FinalTasks(Paths)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Sucess Then Return ReadyState
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return ReadyState
 
         Catch ex As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")

@@ -84,17 +84,17 @@ Friend Class AU7x8113
         Try
 
             Dim status As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.PreInit.initAU(Resources)
-            If status.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Done Then
+            If status.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return status
             End If
 
             status = My.Component.PreInit.IsValidApplication()
-            If status.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Done Then
+            If status.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return status
             End If
 
             status = My.Component.PreInit.IsDialogBoxClosed()
-            If status.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Done Then
+            If status.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return status
             End If
 
@@ -106,7 +106,7 @@ Friend Class AU7x8113
             ' The registry values are saved just before this call. TestComplete restores them,
             ' so they must be captured before any common task can change settings.
             status = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Paths)
-            If status.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Done Then
+            If status.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return status
             End If
 
@@ -114,7 +114,7 @@ Friend Class AU7x8113
             ' The user parameters are saved only after the account check passes. An early
             ' return leaves them unsaved.
             status = My.Component.PreInit.isCorrectAccount()
-            If status.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Done Then
+            If status.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return status
             End If
 
@@ -128,7 +128,7 @@ Friend Class AU7x8113
 
 
             status = My.Component.PreInit.FinalTasks()
-            If status.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Done Then
+            If status.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return status
             End If
@@ -163,7 +163,7 @@ Friend Class AU7x8113
             ' If the common tasks are not Done, nothing is copied or created in Outlook.
             Dim status As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.Init.CommonTasks
 
-            If status.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Done Then
+            If status.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return status
             End If
@@ -224,7 +224,7 @@ Friend Class AU7x8113
         Try
             Dim status As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.InitComplete.CommonTasks
 
-            If status.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Done Then
+            If status.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return status
             End If
@@ -258,7 +258,7 @@ Friend Class AU7x8113
             'Ajouter les taches personnalisées au flux standard
             status = My.Component.InitComplete.FinalTasks(True)
 
-            If status.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Done Then
+            If status.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return status
             End If
@@ -292,13 +292,13 @@ Friend Class AU7x8113
             'action personnalisée (content à exécuter la classe)
             Dim status As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks
 
-            If status.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Done Then
+            If status.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return status
             End If
 
             'vérification de la présence d'un explorateur
             status = My.Component.PreTest.hasExplorer()
-            If status.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Done Then
+            If status.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return status
             End If
 
@@ -311,13 +311,13 @@ Friend Class AU7x8113
             status = My.Component.PreTest.FolderExists(jalralorManager.getJalralorExerciseFolder(OlDefaultFolders.olFolderInbox))
             ' Without the exercise folder, Test could not locate the tagged messages, so the
             ' phase stops here.
-            If status.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Done Then
+            If status.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return status
             End If
 
 
             status = My.Component.PreTest.FinalTasks()
-            If status.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Done Then
+            If status.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return status
             End If
@@ -368,7 +368,7 @@ Friend Class AU7x8113
             If jalralorManager.getObjectTaggedFromFolder("mail-3", jalralorFolder) IsNot Nothing Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
-                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Done)
+                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Every other tagged message, mail-1 to mail-9 except mail-3, must still be in the
@@ -382,7 +382,7 @@ Friend Class AU7x8113
                 If jalralorManager.getObjectTaggedFromFolder("mail-" & i.ToString, jalralorFolder) Is Nothing Then
                     result.Score = 0
                     result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
-                    Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Done)
+                    Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
             Next
 
@@ -395,7 +395,7 @@ Friend Class AU7x8113
                 ' item with its subject and sender filter.
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
-                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Done)
+                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'le dossier d'acceuil du folder view a tester
@@ -405,7 +405,7 @@ Friend Class AU7x8113
                 ' throws and the error is wrapped as a Test error.
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
-                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Done)
+                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             End If
 
@@ -431,7 +431,7 @@ Friend Class AU7x8113
 
 
         TraceHelp.FinTrace(Me.GetType.ToString, "Test")
-        Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Done)
+        Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -443,12 +443,12 @@ Friend Class AU7x8113
             'tache personnalisée
             Dim status As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks
 
-            If status.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Done Then
+            If status.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Working means the common tasks are not finished yet, so the method returns
                 ' without restoring and lets the next call carry on. Any other non-Done state
                 ' is an error, and the registry is restored here because the normal restore
                 ' further down is skipped.
-                If (status.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Working) Then
+                If (status.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                     'Il y a eu une erreur dans l'action personnalisée - restaurer le paramétrage 
                     My.Component.TestComplete.RestoreRegistryValues(userParams)
 
@@ -483,7 +483,7 @@ Friend Class AU7x8113
             ' The registry is restored before FinalTasks, so the saved settings are back
             ' whatever FinalTasks returns.
             status = My.Component.TestComplete.FinalTasks(Paths)
-            If status.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Done Then
+            If status.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return status
             End If
 

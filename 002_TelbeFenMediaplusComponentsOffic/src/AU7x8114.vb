@@ -76,21 +76,21 @@ Friend Class AU7x8114
         Try
             '**VERIFICATION DE LA VALIDITER DE L'UA**  
             Dim ready As AssignedUnit.ReadyState = My.Component.PreInit.initAU(Me.Resources)
-            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return ready
             End If
             '**VERIFICATION DE LA VALIDITER DE L'UA**  
 
             '**VERIFICATION DE PRESENCE D'UNE APPLICATION JALRALOR CORRECTE (OU APPLICATION sansa CHECK)**
             ready = My.Component.PreInit.IsValidApplication()
-            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return ready
             End If
             '**VERIFICATION DE PRESENCE D'UNE APPLICATION JALRALOR CORRECTE (OU APPLICATION sande CHECK)**
 
             '**VERIFICATION DE LA PRESENCE D'UNE BOITE DE DIALOGUE MODALE**
             ready = My.Component.PreInit.IsDialogBoxClosed()
-            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return ready
             End If
             '**VERIFICATION DE LA PRESENCE D'UNE BOITE DE DIALOGUE MODALE**
@@ -101,13 +101,13 @@ Friend Class AU7x8114
 
             '**PRE INIT COMMON TASKS**  
             ready = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Paths)
-            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return ready
             End If
             '**/PRE INIT COMMON TASKS** 
             ' This function must be placed under the SaveRegistryValues and ApplyRegistryValues
             ready = My.Component.PreInit.isCorrectAccount()
-            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return ready
             End If
             ' The user's parameters are kept here and restored in TestComplete.
@@ -118,7 +118,7 @@ Friend Class AU7x8114
 
             '**FINAL TASKS**  
             ready = My.Component.PreInit.FinalTasks()
-            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return ready
             End If
@@ -145,7 +145,7 @@ Friend Class AU7x8114
 
             '**COMMON TASKS**  
             Dim ready As AssignedUnit.ReadyState = My.Component.Init.CommonTasks()
-            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return ready
             End If
@@ -188,7 +188,7 @@ Friend Class AU7x8114
 
             '**COMMON TASKS**  
             Dim ready As AssignedUnit.ReadyState = My.Component.InitComplete.CommonTasks()
-            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return ready
             End If
@@ -214,7 +214,7 @@ Friend Class AU7x8114
 
             '**FINAL TASKS**  
             ready = My.Component.InitComplete.FinalTasks(True)
-            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return ready
             End If
@@ -241,20 +241,20 @@ Friend Class AU7x8114
         Try
             '**PRE TEST COMMON TASKS**  
             Dim ready As AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks()
-            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return ready
             End If
             '**/ PRE TEST COMMON TASKS**  
             ready = My.Component.PreTest.hasExplorer()
 
-            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return ready
             End If
             ' Called after an explorer has been confirmed to exist.
             My.Component.ApplicationManager.Activate(False)
             '**FINAL TASKS**  
             ready = My.Component.PreTest.FinalTasks()
-            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ready
             End If
@@ -298,7 +298,7 @@ Friend Class AU7x8114
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 ' A failed exercise still returns Success. A score of 0 is a result, not an
                 ' error.
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Success)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             End If
             If Not isCorrectDate() Then
@@ -306,13 +306,13 @@ Friend Class AU7x8114
                 ' The #1 placeholder in the feedback receives the target date in short date
                 ' format.
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF").Replace("#1", dateToFind.ToShortDateString)
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Success)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             If Not isMonthViewMode() Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Success)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             result.Score = 100
@@ -331,7 +331,7 @@ Friend Class AU7x8114
         End Try
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test")
         'function AssignedUnitModel.Test
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Success)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As AssignedUnit.ReadyState
@@ -341,10 +341,10 @@ Friend Class AU7x8114
 
             '**COMMON TASKS**  
             Dim ready As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks()
-            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' A Canceled state returns without restoring the registry. Any other failure
                 ' restores it first.
-                If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Canceled Then
+                If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
                 Return ready
@@ -355,7 +355,7 @@ Friend Class AU7x8114
             My.Component.TestComplete.RestoreRegistryValues(userParameters)
             '**FINAL TASKS**  
             ready = My.Component.TestComplete.FinalTasks(Paths)
-            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return ready
             End If
             '**/FINAL TASKS** 

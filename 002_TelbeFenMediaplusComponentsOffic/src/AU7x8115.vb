@@ -58,28 +58,28 @@ Friend Class AU7x8115
 
             ' Each check returns its non-ready state at once. Later steps, such as saving the
             ' user parameters, then do not run, so nothing is captured for restore.
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.AU_Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return readyState
             End If
 
             ' Check if Outlook is up
             readyState = My.Component.PreInit.IsValidApplication
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.AU_Ready Then Return readyState
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return readyState
 
             ' Check if !! Dialog Box are closed
             readyState = My.Component.PreInit.IsDialogBoxClosed
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.AU_Ready Then Return readyState
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return readyState
 
             ' Save registry values
             My.Component.PreInit.SaveRegistryValues(userParameters)
 
             ' Common prerequisites (Check if necessary directories are existing, check ...)
             readyState = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Paths)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.AU_Ready Then Return readyState
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return readyState
 
             'Check account
             readyState = My.Component.PreInit.isCorrectAccount()
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.AU_Ready Then Return readyState
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return readyState
 
             ' Save user parameters
             My.Component.PreInit.SaveParamUser(userParameters)
@@ -96,7 +96,7 @@ Friend Class AU7x8115
             ' Tasks to execute before ending the method
 
             readyState = My.Component.PreInit.FinalTasks()
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.AU_Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return readyState
             End If
@@ -134,7 +134,7 @@ Friend Class AU7x8115
 
             'Common tasks (Clear toolbox, clear errors Listview, ...)
             Dim readyState As AssignedUnit.ReadyState = My.Component.Init.CommonTasks()
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.AU_Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return readyState
             End If
@@ -178,7 +178,7 @@ Friend Class AU7x8115
 
             ' Common tasks 
             Dim readyState As AssignedUnit.ReadyState = My.Component.InitComplete.CommonTasks()
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.AU_Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return readyState
             End If
@@ -199,7 +199,7 @@ Friend Class AU7x8115
 
             ' Final tasks   
             readyState = My.Component.InitComplete.FinalTasks(True)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.AU_Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return readyState
             End If
@@ -228,17 +228,17 @@ Friend Class AU7x8115
             ' Common prerequisites (Check if necessary directories are existing, check ...)
             Dim readyState As AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks()
 
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.AU_Ready Then Return readyState
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return readyState
 
             readyState = My.Component.PreTest.hasExplorer()
             ' Without an open explorer the test phase cannot proceed, so its state is returned
             ' directly.
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.AU_Ready Then Return readyState
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return readyState
 
             My.Component.ApplicationManager.Activate(False)
 
             readyState = My.Component.PreTest.FinalTasks()
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.AU_Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
@@ -278,7 +278,7 @@ Friend Class AU7x8115
             If hwndReminderWindowOpened.ToInt32() = 0 Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.AU_Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             Else
                 result.Score = 100
                 result.Message = My.Component.Resources.AuResources.HtmlWellDone
@@ -299,7 +299,7 @@ Friend Class AU7x8115
 
         TraceHelp.FinTrace(Me.GetType.ToString, "Test")
 
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.AU_Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -316,8 +316,8 @@ Friend Class AU7x8115
             ' When the common tasks are not ready, registry values are still restored unless
             ' the state is AU_Failed. The user parameters and the reminder setting are not
             ' restored on this path.
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.AU_Ready Then
-                If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.AU_Failed Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
 
@@ -347,7 +347,7 @@ Friend Class AU7x8115
 
             ' Final tasks   
             readyState = My.Component.TestComplete.FinalTasks(Paths)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.AU_Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return readyState
             End If
 

@@ -80,26 +80,26 @@ Friend Class AU7x8116
         Try
             'VERIFY RESOURCES ARE OK
             aus = My.Component.PreInit.initAU(Resources)
-            If aus.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return aus
+            If aus.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return aus
 
             'VERIFY THE APPLICATION IS VALID
             aus = My.Component.PreInit.IsValidApplication
-            If aus.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return aus
+            If aus.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return aus
 
             'VERIFY IF DIALOGBOX IS CLOSED
             aus = My.Component.PreInit.IsDialogBoxClosed
-            If aus.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return aus
+            If aus.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return aus
 
             '1-SAVE REGISTRY VALUES
             My.Component.PreInit.SaveRegistryValues(userParameters)
 
             'CHECK COMMON TASKS
             aus = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Me.Paths)
-            If aus.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return aus
+            If aus.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return aus
 
             'VERIFY WINDOWS ACCOUNT
             aus = My.Component.PreInit.isCorrectAccount
-            If aus.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return aus
+            If aus.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return aus
 
             'SAVE USER PARAMETERS
             My.Component.PreInit.SaveParamUser(userParameters)
@@ -110,7 +110,7 @@ Friend Class AU7x8116
 
             '5 - FINAL TASKS 
             aus = My.Component.PreInit.FinalTasks
-            If aus.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If aus.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return aus
             End If
@@ -152,7 +152,7 @@ Friend Class AU7x8116
 
             'VERIFY COMMON TASKS
             Dim aus As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.Init.CommonTasks()
-            If aus.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If aus.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return aus
             End If
@@ -203,7 +203,7 @@ Friend Class AU7x8116
 
             'VERIFY COMMON TASKS
             Dim aus As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.InitComplete.CommonTasks
-            If aus.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If aus.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return aus
             End If
@@ -214,7 +214,7 @@ Friend Class AU7x8116
             deleteContacts()
             '3 - FINAL TASKS
             aus = My.Component.InitComplete.FinalTasks(True)
-            If aus.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If aus.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return aus
             End If
@@ -257,18 +257,18 @@ Friend Class AU7x8116
 
             'VERIFY COMMON TASKS
             Dim aus As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks
-            If aus.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return aus
+            If aus.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return aus
 
             'VERIFY ACTIVE EXPLORER
             aus = My.Component.PreTest.hasExplorer
-            If aus.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return aus
+            If aus.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return aus
 
             'ACTIVATE THE APPLICATION
             My.Component.ApplicationManager.Activate(False)
 
             'FINAL TASKS
             aus = My.Component.PreTest.FinalTasks
-            If aus.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If aus.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return aus
             End If
@@ -329,12 +329,12 @@ Friend Class AU7x8116
                     ' A, B or C).
                     result.Score = 0
                     result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
-                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
             Else
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'GET THE LIST OF NEW CONTACT
@@ -342,7 +342,7 @@ Friend Class AU7x8116
             If listContact.Count = 0 Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'FIND INSPECTOR OPENED
@@ -357,7 +357,7 @@ Friend Class AU7x8116
             If jalralorContact Is Nothing Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'VERIFY ADDRESS CONTACT  -> C
@@ -365,7 +365,7 @@ Friend Class AU7x8116
             If jalralorContact Is Nothing Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             If commonTool.isInspectorOpened(jalralorContact.GetInspector) Then jalralorContact.GetInspector.Activate()
@@ -394,7 +394,7 @@ Friend Class AU7x8116
         'END TRACE
         TraceHelp.FinTrace(Me.GetType.ToString, "Test")
 
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
     ''' <summary>
@@ -415,9 +415,9 @@ Friend Class AU7x8116
 
             ' If common checks fail, contacts are not deleted. Registry values are still
             ' restored unless the state is ReadOnly.
-            If aus.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If aus.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
-                If aus.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadOnly Then
+                If aus.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
 
@@ -460,7 +460,7 @@ Friend Class AU7x8116
             '4 - FINAL TASKS
             aus = My.Component.TestComplete.FinalTasks(Paths)
 
-            If aus.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If aus.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return aus
             End If
 

@@ -41,17 +41,17 @@ Friend Class AU7x8117
             ' Each check returns the first state that is not Ready, and the later steps do not
             ' run.
             Dim ret As AssignedUnit.ReadyState = My.Component.PreInit.initAU(MyBase.Resources)
-            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return ret
             End If
 
             ret = My.Component.PreInit.IsValidApplication()
-            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return ret
             End If
 
             ret = My.Component.PreInit.IsDialogBoxClosed()
-            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return ret
             End If
 
@@ -60,12 +60,12 @@ Friend Class AU7x8117
             My.Component.PreInit.SaveRegistryValues(Me.userParameters)
 
             ret = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Paths)
-            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return ret
             End If
 
             ret = My.Component.PreInit.isCorrectAccount()
-            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return ret
             End If
             ' The user parameters saved here are put back by RestoreParamUser in TestComplete.
@@ -76,7 +76,7 @@ Friend Class AU7x8117
             commonHelper.displayExplorer(MsOffice.Outlook.OlDefaultFolders.olFolderTasks, MsOffice.Outlook.OlWindowState.olMaximized)
 
             ret = My.Component.PreInit.FinalTasks()
-            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return ret
             End If
@@ -98,7 +98,7 @@ Friend Class AU7x8117
         TraceHelp.DebutTrace(Me.GetType.ToString, "Init")
         Try
             Dim ret As AssignedUnit.ReadyState = My.Component.Init.CommonTasks
-            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return ret
             End If
@@ -130,7 +130,7 @@ Friend Class AU7x8117
         TraceHelp.DebutTrace(Me.GetType.ToString, "InitComplete")
         Try
             Dim ret As AssignedUnit.ReadyState = My.Component.InitComplete.CommonTasks
-            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return ret
             End If
@@ -148,7 +148,7 @@ Friend Class AU7x8117
             Next
 
             ret = My.Component.InitComplete.FinalTasks(True)
-            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return ret
             End If
@@ -172,18 +172,18 @@ Friend Class AU7x8117
         Try
 
             Dim ret As AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks
-            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return ret
             End If
 
             ret = My.Component.PreTest.hasExplorer()
-            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return ret
             End If
             My.Component.ApplicationManager.Activate(False)
 
             ret = My.Component.PreTest.FinalTasks()
-            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ret
             End If
@@ -214,7 +214,7 @@ Friend Class AU7x8117
             If Me.listTask.Count = 0 Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' The first new task with an open inspector is brought to the front whether or not
@@ -233,7 +233,7 @@ Friend Class AU7x8117
             If resultTask Is Nothing Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             If commonHelper.isInspectorOpened(CType(resultTask, MsOffice.Outlook._TaskItem).GetInspector) Then
@@ -252,7 +252,7 @@ Friend Class AU7x8117
             Throw wae
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "Test")
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -261,10 +261,10 @@ Friend Class AU7x8117
         Dim tasksFolder As MsOffice.Outlook.MAPIFolder = Nothing
         Try
             Dim ret As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks
-            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' When CommonTasks is not Ready, registry values are restored unless the state
                 ' is ReadyWithNoError, and the method returns before any task is removed.
-                If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyWithNoError Then
+                If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     My.Component.TestComplete.RestoreRegistryValues(Me.userParameters)
                 End If
                 Return ret
@@ -309,7 +309,7 @@ Friend Class AU7x8117
             My.Component.TestComplete.RestoreRegistryValues(Me.userParameters)
 
             ret = My.Component.TestComplete.FinalTasks(Me.Paths)
-            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return ret
             End If
 

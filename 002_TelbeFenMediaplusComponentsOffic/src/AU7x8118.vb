@@ -80,26 +80,26 @@ Friend Class AU7x8118
             Dim tmpReady As AssignedUnit.ReadyState
 
             tmpReady = My.Component.PreInit.initAU(Me.Resources)
-            If tmpReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then Return tmpReady
+            If tmpReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return tmpReady
 
             'Checking Outlook version
             tmpReady = My.Component.PreInit.IsValidApplication
-            If tmpReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then Return tmpReady
+            If tmpReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return tmpReady
 
             'Checking if dialogBox is closed
             tmpReady = My.Component.PreInit.IsDialogBoxClosed()
-            If tmpReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then Return tmpReady
+            If tmpReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return tmpReady
 
             'saving registry values
             My.Component.PreInit.SaveRegistryValues(userParams)
 
             'Common Tasks
             tmpReady = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName(), Me.Paths)
-            If tmpReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then Return tmpReady
+            If tmpReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return tmpReady
 
             'Checking if account is correct
             tmpReady = My.Component.PreInit.isCorrectAccount()
-            If tmpReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then Return tmpReady
+            If tmpReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return tmpReady
 
             'saving param user
             My.Component.PreInit.SaveParamUser(userParams)
@@ -109,7 +109,7 @@ Friend Class AU7x8118
 
             'Final Tasks
             tmpReady = My.Component.PreInit.FinalTasks()
-            If tmpReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then
+            If tmpReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return tmpReady
             End If
@@ -140,7 +140,7 @@ Friend Class AU7x8118
 
             'Common tasks
             tmpReady = My.Component.Init.CommonTasks
-            If tmpReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then
+            If tmpReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return tmpReady
             End If
@@ -184,7 +184,7 @@ Friend Class AU7x8118
             Dim tmpReady As AssignedUnit.ReadyState
             'Common tasks
             tmpReady = My.Component.InitComplete.CommonTasks
-            If tmpReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then
+            If tmpReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return tmpReady
             End If
@@ -249,7 +249,7 @@ Friend Class AU7x8118
 
             'Final tasks
             tmpReady = My.Component.InitComplete.FinalTasks(True)
-            If tmpReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then
+            If tmpReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return tmpReady
             End If
@@ -281,12 +281,12 @@ Friend Class AU7x8118
             'Common tasks
             tmpReady = My.Component.PreTest.CommonTasks
 
-            If tmpReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then
+            If tmpReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return tmpReady
             End If
 
             tmpReady = My.Component.PreTest.hasExplorer()
-            If tmpReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then
+            If tmpReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return tmpReady
             End If
 
@@ -294,7 +294,7 @@ Friend Class AU7x8118
 
             'Final tasks
             tmpReady = My.Component.PreTest.FinalTasks
-            If tmpReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then
+            If tmpReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return tmpReady
@@ -331,7 +331,7 @@ Friend Class AU7x8118
             If DirectCast(My.Component.ApplicationManager.Application, _Application).ActiveExplorer.CurrentFolder.FolderPath.ToLower <> DirectCast(My.Component.ApplicationManager.Application, _Application).GetNamespace("MAPI").GetDefaultFolder(OlDefaultFolders.olFolderNotes).FolderPath.ToLower Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.READY)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Message A means no new note was found at all. Message B below means new notes exist
@@ -340,7 +340,7 @@ Friend Class AU7x8118
             If listNote.Count = 0 Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.READY)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' At least one new note must have a non-blank subject. A note's subject comes from its
@@ -348,7 +348,7 @@ Friend Class AU7x8118
             If listNote.Find(AddressOf fillnote) Is Nothing Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.READY)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Brings an open, filled note to the front. If none is open, the score is still 100.
@@ -373,7 +373,7 @@ Friend Class AU7x8118
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString, "Test")
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.READY)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As AssignedUnit.ReadyState
@@ -388,8 +388,8 @@ Friend Class AU7x8118
 
             ' When the common tasks fail, the registry is restored unless the state is
             ' NOT_READY_BUT_CRITICAL. The rest of the cleanup is skipped.
-            If tmpReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then
-                If tmpReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.NOT_READY_BUT_CRITICAL Then
+            If tmpReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If tmpReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     My.Component.TestComplete.RestoreRegistryValues(userParams)
                 End If
                 Return tmpReady
@@ -431,7 +431,7 @@ Friend Class AU7x8118
             My.Component.TestComplete.RestoreRegistryValues(userParams)
             tmpReady = My.Component.TestComplete.FinalTasks(Paths)
 
-            If tmpReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then
+            If tmpReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return tmpReady
             End If
 

@@ -57,17 +57,17 @@ Friend Class AU7x8119
             currentReadyState = My.Component.PreInit.initAU(Resources)
             ' Each check returns its own state as soon as it is not Ready. Later checks and
             ' MyBase.PreInit then do not run.
-            If currentReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If currentReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return currentReadyState
             End If
 
             currentReadyState = My.Component.PreInit.IsValidApplication
-            If currentReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If currentReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return currentReadyState
             End If
 
             currentReadyState = My.Component.PreInit.IsDialogBoxClosed
-            If currentReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If currentReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return currentReadyState
             End If
 
@@ -76,12 +76,12 @@ Friend Class AU7x8119
             My.Component.PreInit.SaveRegistryValues(savedUserParameters)
 
             currentReadyState = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Paths)
-            If currentReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If currentReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return currentReadyState
             End If
 
             currentReadyState = My.Component.PreInit.isCorrectAccount
-            If currentReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If currentReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return currentReadyState
             End If
 
@@ -93,7 +93,7 @@ Friend Class AU7x8119
             commonTools.displayExplorer(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderContacts, Microsoft.Office.Interop.Outlook.OlWindowState.olMaximized)
 
             currentReadyState = My.Component.PreInit.FinalTasks
-            If currentReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If currentReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return currentReadyState
             End If
@@ -131,7 +131,7 @@ Friend Class AU7x8119
 
             currentReadyState = My.Component.Init.CommonTasks()
 
-            If currentReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If currentReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "Init")
                 Return currentReadyState
             End If
@@ -214,7 +214,7 @@ Friend Class AU7x8119
         Dim currentReadyState As AssignedUnit.ReadyState
         Try
             currentReadyState = My.Component.InitComplete.CommonTasks
-            If currentReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If currentReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "InitComplete")
                 Return currentReadyState
             End If
@@ -225,7 +225,7 @@ Friend Class AU7x8119
             jalralorManager.applyFolderView("JALRALOR", My.Component.ApplicationManager.Application.ActiveExplorer().CurrentFolder, JalralorFolderManager.viewType.contactListView, JalralorFolderManager.sort.byCategory, False)
 
             currentReadyState = My.Component.InitComplete.FinalTasks(True)
-            If currentReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If currentReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "InitComplete")
                 Return currentReadyState
             End If
@@ -263,13 +263,13 @@ Friend Class AU7x8119
         Try
 
             currentReadyState = My.Component.PreTest.CommonTasks
-            If currentReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If currentReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return currentReadyState
             End If
 
             'Active la fenetre de l'application
             currentReadyState = My.Component.PreTest.hasExplorer
-            If currentReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If currentReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return currentReadyState
             End If
             ' The window is activated only after hasExplorer has confirmed that an explorer
@@ -278,31 +278,31 @@ Friend Class AU7x8119
 
             ' The active explorer must show contact items, not another folder type.
             currentReadyState = My.Component.PreTest.hasCorrectExplorer(My.Component.ApplicationManager.Application.ActiveExplorer(), Microsoft.Office.Interop.Outlook.OlItemType.olContactItem)
-            If currentReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If currentReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return currentReadyState
             End If
 
             outlookFolder = jalralorManager.getJalralorExerciseFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderContacts)
 
             currentReadyState = My.Component.PreTest.FolderExists(outlookFolder)
-            If currentReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If currentReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return currentReadyState
             End If
 
             currentReadyState = My.Component.PreTest.isFolderActive(outlookFolder)
-            If currentReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If currentReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return currentReadyState
             End If
 
             ' The view must be the table view applied in InitComplete, otherwise the test does not
             ' start.
             currentReadyState = My.Component.PreTest.isCurrentViewActive("JALRALOR", Microsoft.Office.Interop.Outlook.OlViewType.olTableView, outlookFolder)
-            If currentReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If currentReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return currentReadyState
             End If
 
             currentReadyState = My.Component.PreTest.isJalralorFolderNumberItemsCorrect(outlookFolder)
-            If currentReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If currentReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return currentReadyState
             End If
 
@@ -310,7 +310,7 @@ Friend Class AU7x8119
             ' same tags, and its lookups assume they exist.
             For itemIndex = 9 To 16
                 currentReadyState = My.Component.PreTest.hasCorrectItemInFolder("contact-" + itemIndex.ToString, outlookFolder, True)
-                If currentReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                If currentReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     Return currentReadyState
                 End If
             Next
@@ -319,13 +319,13 @@ Friend Class AU7x8119
             ' graded.
             For itemIndex = 1 To 3
                 currentReadyState = My.Component.PreTest.hasStillCategory(My.Component.Resources.AuResources.GetStringValue("category_name_" & itemIndex.ToString))
-                If currentReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                If currentReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     Return currentReadyState
                 End If
             Next
 
             currentReadyState = My.Component.PreTest.FinalTasks
-            If currentReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If currentReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return currentReadyState
             End If
@@ -366,7 +366,7 @@ Friend Class AU7x8119
             If otherChangesCategory(outlookFolder) Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             myContact = jalralorManager.getObjectTaggedFromFolder("contact-15", outlookFolder)
@@ -376,7 +376,7 @@ Friend Class AU7x8119
             If myContact.Categories Is Nothing Or myContact2.Categories Is Nothing Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Contacts 15 and 16 must both carry the third category; one correct contact still
@@ -384,7 +384,7 @@ Friend Class AU7x8119
             If Not hasCategory(myContact) Or Not hasCategory(myContact2) Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             result.Score = 100
@@ -404,7 +404,7 @@ Friend Class AU7x8119
 
         End Try
         TraceHelp.FinTrace(Me.GetType().ToString, "Test")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     '-----------------------------------------------------------------------------
@@ -420,10 +420,10 @@ Friend Class AU7x8119
         Try
 
             currentReadyState = My.Component.TestComplete.CommonTasks()
-            If currentReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If currentReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' When the step was cancelled, the registry values are left as they are. For any
                 ' other state that is not Ready, they are restored before returning.
-                If currentReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.StepCenceled Then
+                If currentReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     My.Component.TestComplete.RestoreRegistryValues(savedUserParameters)
                 End If
                 Return currentReadyState
@@ -454,7 +454,7 @@ Friend Class AU7x8119
             ' whether FinalTasks succeeds or not.
             My.Component.TestComplete.RestoreRegistryValues(savedUserParameters)
             currentReadyState = My.Component.TestComplete.FinalTasks(Paths)
-            If currentReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If currentReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return currentReadyState
             End If
 

@@ -63,26 +63,26 @@ Class AU7x8201
             tmpState = My.Component.PreInit.initAU(Resources)
             ' Each check stops PreInit at its first non-Ready state and returns that state to
             ' the host unchanged.
-            If tmpState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return tmpState
+            If tmpState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return tmpState
 
             'Vérifie s'il s'agit d'une bonne application, pas utile sur une PA cependant
             tmpState = My.Component.PreInit.IsValidApplication()
-            If tmpState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return tmpState
+            If tmpState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return tmpState
 
             'Vérifie s'il n'y pas de boites de dialogue actives
             tmpState = My.Component.PreInit.IsDialogBoxClosed()
-            If tmpState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return tmpState
+            If tmpState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return tmpState
 
             'Sauvegarde des valeurs modifiées de la base de registre
             My.Component.PreInit.SaveRegistryValues(userParams)
 
             'Executer les tâches commune à toutes les UAs
             tmpState = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Paths)
-            If tmpState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return tmpState
+            If tmpState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return tmpState
 
             'Vérification que c'est le bon compte qui est paramétré, bloquant si ce n'est pas le cas
             tmpState = My.Component.PreInit.isCorrectAccount
-            If tmpState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return tmpState
+            If tmpState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return tmpState
 
             'Sauvegarde des paramètres de l'utilisateur
             My.Component.PreInit.SaveParamUser(userParams)
@@ -92,7 +92,7 @@ Class AU7x8201
 
             'Fermeture de l'écran de création du compte
             tmpState = My.Component.PreInit.FinalTasks()
-            If tmpState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If tmpState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Fin du traçage de la fonction
                 AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return tmpState
@@ -136,7 +136,7 @@ Class AU7x8201
             'Executer les tâches spécifique à toutes les UAs
             Dim tmpState As Client.Plugin.Base.AssignedUnit.ReadyState
             tmpState = My.Component.Init.CommonTasks()
-            If tmpState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If tmpState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Fin du traçage de la fonction
                 AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return tmpState
@@ -203,7 +203,7 @@ Class AU7x8201
             'Executer les tâches commune à toutes les UAs
             Dim tmpState As Client.Plugin.Base.AssignedUnit.ReadyState
             tmpState = My.Component.InitComplete.CommonTasks()
-            If tmpState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If tmpState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Fin du traçage de la fonction
                 AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return tmpState
@@ -222,7 +222,7 @@ Class AU7x8201
             'Executer les tâches de fin spécifique à toutes les UAs
             'Par défaut le boolean est à true, pour l'activer, mettre la propriété à true
             tmpState = My.Component.InitComplete.FinalTasks(True)
-            If tmpState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If tmpState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Fin du traçage de la fonction
                 AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return tmpState
@@ -263,11 +263,11 @@ Class AU7x8201
         Try
             Dim tmpState As Client.Plugin.Base.AssignedUnit.ReadyState
             tmpState = My.Component.PreTest.CommonTasks()
-            If tmpState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return tmpState
+            If tmpState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return tmpState
 
             ' An explorer must exist before Activate and before Test reads ActiveExplorer.
             tmpState = My.Component.PreTest.hasExplorer()
-            If tmpState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return tmpState
+            If tmpState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return tmpState
 
             My.Component.ApplicationManager.Activate(False)
 
@@ -276,17 +276,17 @@ Class AU7x8201
             ' The exercise folder must still exist, hold the expected number of items and
             ' contain mail-5. Otherwise the attempt is not graded.
             tmpState = My.Component.PreTest.FolderExists(myMapiFolder)
-            If tmpState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return tmpState
+            If tmpState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return tmpState
 
             tmpState = My.Component.PreTest.isJalralorFolderNumberItemsCorrect(myMapiFolder)
-            If tmpState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return tmpState
+            If tmpState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return tmpState
 
             ' Requires the item "mail-5" to be present in the exercise folder before grading.
             tmpState = My.Component.PreTest.hasCorrectItemInFolder("mail-5", myMapiFolder, True)
-            If tmpState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return tmpState
+            If tmpState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return tmpState
 
             tmpState = My.Component.PreTest.FinalTasks()
-            If tmpState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If tmpState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Fin du traçage de la fonction
                 AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return tmpState
@@ -334,7 +334,7 @@ Class AU7x8201
             If hasSearchText(outlookDialog, My.Component.Resources.AuResources.GetStringValue("var_searchcriteria")) = False Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Reads the pressed state of the ribbon toggle that limits the search to the
@@ -342,7 +342,7 @@ Class AU7x8201
             If My.Component.ApplicationManager.Application.ActiveExplorer().CommandBars.GetPressedMso("SearchDownscopeToFolder") = False Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Folder paths are compared case-insensitively. The exercise folder is looked up
@@ -352,7 +352,7 @@ Class AU7x8201
                 My.Component.ApplicationManager.Application.ActiveExplorer().CurrentFolder.FolderPath.ToLower() <> jalralorManager.getJalralorExerciseFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderInbox).FolderPath.ToLower Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' A missing current folder fails with the same message as a wrong folder. The
@@ -361,7 +361,7 @@ Class AU7x8201
             If My.Component.ApplicationManager.Application.ActiveExplorer().CurrentFolder Is Nothing Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             result.Score = 100
@@ -385,7 +385,7 @@ Class AU7x8201
         'Fin du traçage de la fonction
         AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test")
 
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 #End Region
 
@@ -403,8 +403,8 @@ Class AU7x8201
             ' When CommonTasks does not return Ready, the registry is restored for every state
             ' except ReadyWithWarning. In both cases the method returns at once, so the search
             ' reset, parameter restore and view deletion below do not run.
-            If tmpState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
-                If tmpState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyWithWarning Then
+            If tmpState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If tmpState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     'Restauration de la base de registre
                     My.Component.TestComplete.RestoreRegistryValues(userParams)
                 End If
@@ -430,7 +430,7 @@ Class AU7x8201
 
             'Executer les tâches de fin spécifique à toutes les UAs
             tmpState = My.Component.TestComplete.FinalTasks(Paths)
-            If tmpState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return tmpState
+            If tmpState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return tmpState
         Catch ex As Common.Exceptions.WindowsApplicationException
             'Fin du traçage de la fonction
             AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -37,7 +37,7 @@ Friend Class AU7x8202
 
     Private savedUserParameters As New UserParameters
     Private jalralorManager As New JalralorFolderManager
-    Private commonTools As New Common
+    Private commonTools As New Tools.Common
     Private dialogBoxTool As New DialogBox
     Private initListView As List(Of String())
 
@@ -60,17 +60,17 @@ Friend Class AU7x8202
             Dim state As ReadyState
 
             state = My.Component.PreInit.initAU(Me.Resources)
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return state
             End If
 
             state = My.Component.PreInit.IsValidApplication()
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return state
             End If
 
             state = My.Component.PreInit.IsDialogBoxClosed()
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return state
             End If
 
@@ -79,12 +79,12 @@ Friend Class AU7x8202
             My.Component.PreInit.SaveRegistryValues(savedUserParameters)
 
             state = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Paths)
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return state
             End If
 
             state = My.Component.PreInit.isCorrectAccount()
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return state
             End If
 
@@ -95,7 +95,7 @@ Friend Class AU7x8202
             commonTools.displayExplorer(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderInbox, Microsoft.Office.Interop.Outlook.OlWindowState.olMaximized)
 
             state = My.Component.PreInit.FinalTasks()
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return state
             End If
@@ -122,7 +122,7 @@ Friend Class AU7x8202
         Try
             'Common tasks
             state = My.Component.Init.CommonTasks()
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return state
             End If
@@ -167,7 +167,7 @@ Friend Class AU7x8202
         Try
             'Common tasks
             state = My.Component.InitComplete.CommonTasks()
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return state
             End If
@@ -182,7 +182,7 @@ Friend Class AU7x8202
 
             'Final tasks
             state = My.Component.InitComplete.FinalTasks(True)
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return state
             End If
@@ -210,13 +210,13 @@ Friend Class AU7x8202
         Try
             'Common tasks
             state = My.Component.PreTest.CommonTasks()
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return state
             End If
 
             'PreTest specific
             state = My.Component.PreTest.hasExplorer
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return state
             End If
 
@@ -224,7 +224,7 @@ Friend Class AU7x8202
             ' items.
             My.Component.ApplicationManager.Activate(False)
             state = My.Component.PreTest.hasCorrectExplorer(My.Component.ApplicationManager.Application.ActiveExplorer(), Microsoft.Office.Interop.Outlook.OlItemType.olMailItem)
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return state
             End If
 
@@ -233,28 +233,28 @@ Friend Class AU7x8202
             ' JALRALOR table view.
             CurrentItemFolder = jalralorManager.getJalralorExerciseFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderInbox)
             state = My.Component.PreTest.FolderExists(CurrentItemFolder)
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return state
             End If
 
             state = My.Component.PreTest.isFolderActive(CurrentItemFolder)
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return state
             End If
 
             state = My.Component.PreTest.isJalralorFolderNumberItemsCorrect(CurrentItemFolder)
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return state
             End If
 
             state = My.Component.PreTest.isCurrentViewActive("JALRALOR", Microsoft.Office.Interop.Outlook.OlViewType.olTableView, CurrentItemFolder)
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return state
             End If
 
             'PreTest completion
             state = My.Component.PreTest.FinalTasks()
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
@@ -299,12 +299,12 @@ Friend Class AU7x8202
             If ((Not correctGroupField) And (Not isSortedGroupFieldBool)) Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             Else
                 If ((Not isCorrectGroupFieldBool) And (isSortedGroupFieldBool)) Then
                     result.Score = 0
                     result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
-                    Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                    Return New ReadyState(ReadyState.EnuReadyState.Ok)
                 End If
             End If
 
@@ -325,7 +325,7 @@ Friend Class AU7x8202
 
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "Test")
-        Return New ReadyState(ReadyState.EnuReadyState.Ready)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As ReadyState
@@ -338,8 +338,8 @@ Friend Class AU7x8202
             state = My.Component.TestComplete.CommonTasks()
             ' On any non-Ready state other than Stop, the registry values saved in PreInit are
             ' put back before returning. On Stop they are left as they are.
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
-                If state.ReadyState <> ReadyState.EnuReadyState.Stop Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                If state.ReadyState <> ReadyState.EnuReadyState.Ko Then
                     My.Component.TestComplete.RestoreRegistryValues(savedUserParameters)
                 End If
                 Return state
@@ -353,7 +353,7 @@ Friend Class AU7x8202
 
             'Final tasks
             state = My.Component.TestComplete.FinalTasks(Me.Paths)
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return state
             End If
 

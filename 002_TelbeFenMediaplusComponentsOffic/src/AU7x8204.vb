@@ -116,19 +116,19 @@ Friend Class AU7x8204
 
             Dim currentReadystate As AssignedUnit.ReadyState
             currentReadystate = My.Component.PreInit.initAU(Resources)
-            If currentReadystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If currentReadystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return currentReadystate
             End If
 
             'test that Outlook is the current application
             currentReadystate = My.Component.PreInit.IsValidApplication()
-            If currentReadystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If currentReadystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return currentReadystate
             End If
 
             'test that no dialogbox is opening
             currentReadystate = My.Component.PreInit.IsDialogBoxClosed()
-            If currentReadystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If currentReadystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return currentReadystate
             End If
 
@@ -136,13 +136,13 @@ Friend Class AU7x8204
             My.Component.PreInit.SaveRegistryValues(userParams)
 
             currentReadystate = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Paths)
-            If currentReadystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If currentReadystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return currentReadystate
             End If
 
             'Vérification de la présence d'un compte dans Outlook
             currentReadystate = My.Component.PreInit.isCorrectAccount()
-            If currentReadystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If currentReadystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return currentReadystate
             End If
 
@@ -153,7 +153,7 @@ Friend Class AU7x8204
             commonTools.displayExplorer(OlDefaultFolders.olFolderInbox, OlWindowState.olMaximized)
 
             currentReadystate = My.Component.PreInit.FinalTasks()
-            If currentReadystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If currentReadystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return currentReadystate
             End If
@@ -190,7 +190,7 @@ Friend Class AU7x8204
             Dim currentReadystate As AssignedUnit.ReadyState
             'tâches communes d'initialisation pour les évènements
             currentReadystate = My.Component.Init.CommonTasks()
-            If currentReadystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If currentReadystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "Init")
                 Return currentReadystate
             End If
@@ -246,7 +246,7 @@ Friend Class AU7x8204
             Dim currentReadystate As AssignedUnit.ReadyState
 
             currentReadystate = My.Component.InitComplete.CommonTasks()
-            If currentReadystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If currentReadystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "InitComplete")
                 Return currentReadystate
             End If
@@ -268,7 +268,7 @@ Friend Class AU7x8204
 
             currentReadystate = My.Component.InitComplete.FinalTasks(True)
 
-            If currentReadystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If currentReadystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "InitComplete")
                 Return currentReadystate
             End If
@@ -305,13 +305,13 @@ Friend Class AU7x8204
             Dim currentReadystate As AssignedUnit.ReadyState
             'tâches communes à tous les pré-tests
             currentReadystate = My.Component.PreTest.CommonTasks()
-            If currentReadystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If currentReadystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return currentReadystate
             End If
 
             'tester la présence d'un explorer Outlook
             currentReadystate = My.Component.PreTest.hasExplorer()
-            If currentReadystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If currentReadystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return currentReadystate
             End If
 
@@ -320,18 +320,18 @@ Friend Class AU7x8204
 
             'tester La présence de la vue
             currentReadystate = My.Component.PreTest.hasCorrectExplorer(My.Component.ApplicationManager.Application.ActiveExplorer, OlItemType.olMailItem)
-            If currentReadystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If currentReadystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return currentReadystate
             End If
 
             'Vérifie la présence de pièces jointes dans un seul élément
             currentReadystate = My.Component.PreTest.hasStillAttachments()
-            If currentReadystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If currentReadystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return currentReadystate
             End If
 
             currentReadystate = My.Component.PreTest.FinalTasks()
-            If currentReadystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If currentReadystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return currentReadystate
             End If
@@ -376,7 +376,7 @@ Friend Class AU7x8204
             If listFinalFolder.Count = 0 Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' The exercise passes if at least one new search folder holds only mail with
@@ -384,7 +384,7 @@ Friend Class AU7x8204
             If Not listFinalFolder.Exists(AddressOf findAttachments) Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             result.Score = 100
@@ -403,7 +403,7 @@ Friend Class AU7x8204
 
         TraceHelp.FinTrace(Me.GetType.ToString(), "Test")
 
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -423,8 +423,8 @@ Friend Class AU7x8204
             ' When the common tasks are not Ready, only the registry is restored, and not on
             ' FatalError. User parameters, search folders and the view are left as they are on
             ' this path.
-            If currentReadystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
-                If currentReadystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.FatalError Then
+            If currentReadystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If currentReadystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     My.Component.TestComplete.RestoreRegistryValues(userParams)
                 End If
                 Return currentReadystate
@@ -446,7 +446,7 @@ Friend Class AU7x8204
             My.Component.TestComplete.RestoreRegistryValues(userParams)
 
             currentReadystate = My.Component.TestComplete.FinalTasks(Paths)
-            If currentReadystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If currentReadystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return currentReadystate
             End If
 

@@ -80,25 +80,25 @@ Friend Class AU7x8206
             Dim rsReadyState As AssignedUnit.ReadyState
 
             rsReadyState = My.Component.PreInit.initAU(Resources)
-            If rsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then Return rsReadyState
+            If rsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return rsReadyState
             rsReadyState = My.Component.PreInit.IsValidApplication
-            If rsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then Return rsReadyState
+            If rsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return rsReadyState
             rsReadyState = My.Component.PreInit.IsDialogBoxClosed
-            If rsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then Return rsReadyState
+            If rsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return rsReadyState
             ' Registry values are saved before the common tasks run, and TestComplete restores
             ' them from userParameters afterwards.
             My.Component.PreInit.SaveRegistryValues(userParameters)
             rsReadyState = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Paths)
-            If rsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then Return rsReadyState
+            If rsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return rsReadyState
             rsReadyState = My.Component.PreInit.isCorrectAccount
-            If rsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then Return rsReadyState
+            If rsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return rsReadyState
             ' The stored connection mode chooses which query text HtmlQuery returns.
             CType(pioResources, ResourceManager).ConnectionType = commonTools.getAccountConnectionMode()
             ' User settings are saved here and restored by RestoreParamUser in TestComplete.
             My.Component.PreInit.SaveParamUser(userParameters)
             commonTools.displayExplorer(OutlookInterop.OlDefaultFolders.olFolderInbox, OutlookInterop.OlWindowState.olMaximized)
             rsReadyState = My.Component.PreInit.FinalTasks
-            If rsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If rsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return rsReadyState
             End If
@@ -134,7 +134,7 @@ Friend Class AU7x8206
             Dim rsReadyState As AssignedUnit.ReadyState
 
             rsReadyState = My.Component.Init.CommonTasks
-            If rsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If rsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return rsReadyState
             End If
@@ -208,7 +208,7 @@ Friend Class AU7x8206
             Dim rsReadyState As AssignedUnit.ReadyState
 
             rsReadyState = My.Component.InitComplete.CommonTasks
-            If rsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If rsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return rsReadyState
             End If
@@ -229,7 +229,7 @@ Friend Class AU7x8206
                 Next
             End If
             rsReadyState = My.Component.InitComplete.FinalTasks(True)
-            If rsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If rsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return rsReadyState
             End If
@@ -265,19 +265,19 @@ Friend Class AU7x8206
             Dim rsReadyState As AssignedUnit.ReadyState
 
             rsReadyState = My.Component.PreTest.CommonTasks
-            If rsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then Return rsReadyState
+            If rsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return rsReadyState
             rsReadyState = My.Component.PreTest.hasExplorer
-            If rsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then Return rsReadyState
+            If rsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return rsReadyState
             My.Component.ApplicationManager.Activate(False)
             ' The learner may have deleted or renamed the target folder since Init. In that
             ' case the test does not proceed.
             rsReadyState = My.Component.PreTest.FolderExists(commonTools.getFolderByName(My.Component.ApplicationManager.Application.GetNamespace("MAPI").GetDefaultFolder(OutlookInterop.OlDefaultFolders.olFolderInbox), My.Component.Resources.AuResources.GetStringValue("var_text")))
-            If rsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then Return rsReadyState
+            If rsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return rsReadyState
             ' The mode is read again because it can change between PreInit and the test.
             ' HtmlQuery and Test both depend on it.
             CType(pioResources, ResourceManager).ConnectionType = commonTools.getAccountConnectionMode()
             rsReadyState = My.Component.PreTest.FinalTasks
-            If rsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If rsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rsReadyState
             End If
@@ -307,10 +307,10 @@ Friend Class AU7x8206
         Try
             ' The mode stored during PreTest is used here. Offline, the rules cannot be
             ' checked, so the score is zero and the no-connection message is shown.
-            If CType(pioResources, ResourceManager).ConnectionType = Tools.Common.enuConnectionType.NoOnLine Then
+            If CType(pioResources, ResourceManager).ConnectionType = Tools.Common.enuConnectionType.OffLine Then
                 result.Score = 0
                 result.Message = pioResources.GetStringValue("Html_Response_SRF_NotConnection")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Any count of one or more matching rules earns the full score. Only rules in the
@@ -318,7 +318,7 @@ Friend Class AU7x8206
             If getListJALRALORRules(My.Component.ApplicationManager.Application.GetNamespace("MAPI").DefaultStore.GetRules).Count = 0 Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             result.Score = 100
 
@@ -337,7 +337,7 @@ Friend Class AU7x8206
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString, "Test")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -351,10 +351,10 @@ Friend Class AU7x8206
             Dim rsReadyState As AssignedUnit.ReadyState
 
             rsReadyState = My.Component.TestComplete.CommonTasks
-            If rsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If rsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Registry values are restored even when the common tasks stop the phase
                 ' early. The one exception is when the application has closed.
-                If rsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ApplicationClosed Then
+                If rsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
                 Return rsReadyState
@@ -384,7 +384,7 @@ Friend Class AU7x8206
             jalralorManager.deleteJalralorView(jalralorManager.getJalralorExerciseFolder(OutlookInterop.OlDefaultFolders.olFolderInbox))
             My.Component.TestComplete.RestoreRegistryValues(userParameters)
             rsReadyState = My.Component.TestComplete.FinalTasks(Paths)
-            If rsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then Return rsReadyState
+            If rsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return rsReadyState
 
         Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
@@ -576,7 +576,7 @@ Friend Class AU7x8206
         ''' </summary>
         Public Overrides ReadOnly Property HtmlQuery As String
             Get
-                If ConnectionType = Tools.Common.enuConnectionType.NoOnLine Then Return GetStringValue("Html_Query_NotConnection")
+                If ConnectionType = Tools.Common.enuConnectionType.OffLine Then Return GetStringValue("Html_Query_NotConnection")
                 Return GetStringValue("Html_Query")
             End Get
         End Property

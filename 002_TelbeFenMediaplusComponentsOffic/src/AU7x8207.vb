@@ -55,7 +55,7 @@ Friend Class AU7x8207
     ''' <summary>
     ''' Permet de faire un ensemble de traitement commun
     ''' </summary>
-    Private commonHelper As New Common()
+    Private commonHelper As New Tools.Common()
 
     ''' <summary>
     ''' Traite le fait que la boite de dialogue doit être fermée
@@ -107,7 +107,7 @@ Friend Class AU7x8207
 
     Public Overrides Function PreInit() As Client.Plugin.Base.AssignedUnit.ReadyState
 
-        DebutTrace(Me.GetType().ToString(), "PreInit")
+        TraceHelp.DebutTrace(Me.GetType().ToString(), "PreInit")
 
         Try
             Dim tempReadyState As Client.Plugin.Base.AssignedUnit.ReadyState
@@ -116,19 +116,19 @@ Friend Class AU7x8207
             ' run only when all earlier ones pass.
             tempReadyState = My.Component.PreInit.initAU(Me.Resources)
 
-            If (Not (tempReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)) Then
+            If (Not (tempReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)) Then
                 Return tempReadyState
             End If
 
             tempReadyState = My.Component.PreInit.IsValidApplication()
 
-            If (Not (tempReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)) Then
+            If (Not (tempReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)) Then
                 Return tempReadyState
             End If
 
             tempReadyState = My.Component.PreInit.IsDialogBoxClosed()
 
-            If (Not (tempReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)) Then
+            If (Not (tempReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)) Then
                 Return tempReadyState
             End If
 
@@ -138,14 +138,14 @@ Friend Class AU7x8207
 
             tempReadyState = My.Component.PreInit.CommonTasks(AuResources.ApplicationProcessName, Paths)
 
-            If (Not (tempReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)) Then
+            If (Not (tempReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)) Then
                 Return tempReadyState
             End If
 
 
             tempReadyState = My.Component.PreInit.isCorrectAccount
 
-            If (Not (tempReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)) Then
+            If (Not (tempReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)) Then
                 Return tempReadyState
             End If
 
@@ -163,9 +163,9 @@ Friend Class AU7x8207
             ' Outlook is opened on the maximized Inbox before FinalTasks runs.
             tempReadyState = My.Component.PreInit.FinalTasks()
 
-            If Not tempReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not tempReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
-                FinTrace(Me.GetType().ToString(), "PreInit")
+                TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
 
                 Return tempReadyState
             End If
@@ -174,7 +174,7 @@ Friend Class AU7x8207
 
             ' An exception that already has its own type is rethrown unchanged so it keeps its
             ' number. Any other exception is wrapped below with this phase's number.
-            FinTrace(Me.GetType().ToString(), "PreInit")
+            TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
 
             Throw
 
@@ -196,13 +196,13 @@ Friend Class AU7x8207
                         ) _
                      )
 
-            FinTrace(Me.GetType().ToString(), "PreInit")
+            TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
 
             Throw windowsAppException
 
         End Try
 
-        FinTrace(Me.GetType().ToString(), "PreInit")
+        TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
 
         Return MyBase.PreInit()
 
@@ -210,7 +210,7 @@ Friend Class AU7x8207
 
     Public Overrides Function Init() As Client.Plugin.Base.AssignedUnit.ReadyState
 
-        DebutTrace(Me.GetType().ToString(), "Init")
+        TraceHelp.DebutTrace(Me.GetType().ToString(), "Init")
 
         Dim copyFileInfos As Client.Plugin.Base.Component.FileInfos
 
@@ -220,8 +220,8 @@ Friend Class AU7x8207
 
             tempReadystate = My.Component.Init.CommonTasks()
 
-            If (Not (tempReadystate.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)) Then
-                FinTrace(Me.GetType().ToString(), "Init")
+            If (Not (tempReadystate.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)) Then
+                TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
                 Return tempReadystate
             End If
 
@@ -266,7 +266,7 @@ Friend Class AU7x8207
 
         Catch exp As Common.Exceptions.WindowsApplicationException
 
-            FinTrace(Me.GetType().ToString(), "Init")
+            TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
 
             Throw
 
@@ -288,7 +288,7 @@ Friend Class AU7x8207
                         ) _
                      )
 
-            FinTrace(Me.GetType().ToString(), "Init")
+            TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
 
             Throw windowsAppException
 
@@ -299,7 +299,7 @@ Friend Class AU7x8207
 
         End Try
 
-        FinTrace(Me.GetType().ToString(), "Init")
+        TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
 
         Return MyBase.Init()
 
@@ -307,7 +307,7 @@ Friend Class AU7x8207
 
     Public Overrides Function InitComplete() As Client.Plugin.Base.AssignedUnit.ReadyState
 
-        DebutTrace(Me.GetType().ToString(), "InitComplete")
+        TraceHelp.DebutTrace(Me.GetType().ToString(), "InitComplete")
 
         Try
 
@@ -315,8 +315,8 @@ Friend Class AU7x8207
 
             tempReadystate = My.Component.InitComplete.CommonTasks()
 
-            If (Not (tempReadystate.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)) Then
-                FinTrace(Me.GetType().ToString(), "InitComplete")
+            If (Not (tempReadystate.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)) Then
+                TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return tempReadystate
             End If
 
@@ -345,14 +345,14 @@ Friend Class AU7x8207
             End If
 
             tempReadystate = My.Component.InitComplete.FinalTasks(True)
-            If (Not (tempReadystate.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)) Then
-                FinTrace(Me.GetType().ToString(), "InitComplete")
+            If (Not (tempReadystate.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)) Then
+                TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return tempReadystate
             End If
 
         Catch exp As Common.Exceptions.WindowsApplicationException
 
-            FinTrace(Me.GetType().ToString(), "InitComplete")
+            TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
 
             Throw
 
@@ -374,13 +374,13 @@ Friend Class AU7x8207
                         ) _
                      )
 
-            FinTrace(Me.GetType().ToString(), "InitComplete")
+            TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
 
             Throw windowsAppException
 
         End Try
 
-        FinTrace(Me.GetType().ToString(), "InitComplete")
+        TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
 
         Return MyBase.InitComplete()
 
@@ -388,7 +388,7 @@ Friend Class AU7x8207
 
     Public Overrides Function PreTest() As Client.Plugin.Base.AssignedUnit.ReadyState
 
-        DebutTrace(Me.GetType().ToString(), "PreTest")
+        TraceHelp.DebutTrace(Me.GetType().ToString(), "PreTest")
 
         Try
 
@@ -396,7 +396,7 @@ Friend Class AU7x8207
 
             tempreadystate = My.Component.PreTest.CommonTasks()
 
-            If (Not (tempreadystate.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)) Then
+            If (Not (tempreadystate.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)) Then
 
                 Return tempreadystate
 
@@ -404,7 +404,7 @@ Friend Class AU7x8207
 
             'Check Explorer
             tempreadystate = My.Component.PreTest.hasExplorer()
-            If (Not (tempreadystate.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)) Then
+            If (Not (tempreadystate.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)) Then
                 Return tempreadystate
 
             End If
@@ -416,7 +416,7 @@ Friend Class AU7x8207
 
             ' This check finds the folder by name under the Inbox, not by the stored EntryID.
             tempreadystate = My.Component.PreTest.FolderExists(commonHelper.getFolderByName(ApplicationManager.Application.GetNamespace("MAPI").GetDefaultFolder(MSOutlook.OlDefaultFolders.olFolderInbox), AuResources.GetStringValue("var_text")))
-            If (Not (tempreadystate.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)) Then
+            If (Not (tempreadystate.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)) Then
 
                 Return tempreadystate
 
@@ -426,7 +426,7 @@ Friend Class AU7x8207
             ' created only online.
             If (DirectCast(Me.pioResources, ResourceManager).ConnectionType = Tools.Common.enuConnectionType.OnLine) Then
                 tempreadystate = My.Component.PreTest.hasRule(getTechnimartRule(AuResources.GetStringValue("var_text")))
-                If (Not (tempreadystate.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)) Then
+                If (Not (tempreadystate.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)) Then
 
                     Return tempreadystate
 
@@ -436,9 +436,9 @@ Friend Class AU7x8207
 
             tempreadystate = My.Component.PreTest.FinalTasks()
 
-            If Not tempreadystate.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not tempreadystate.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
-                FinTrace(Me.GetType().ToString(), "PreTest")
+                TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
 
                 Return tempreadystate
 
@@ -446,7 +446,7 @@ Friend Class AU7x8207
 
         Catch exp As Common.Exceptions.WindowsApplicationException
 
-            FinTrace(Me.GetType().ToString(), "PreTest")
+            TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
 
             Throw
 
@@ -468,13 +468,13 @@ Friend Class AU7x8207
                         ) _
                      )
 
-            FinTrace(Me.GetType().ToString(), "PreTest")
+            TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
 
             Throw windowsAppException
 
         End Try
 
-        FinTrace(Me.GetType().ToString(), "PreTest")
+        TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
 
         Return MyBase.PreTest()
 
@@ -482,7 +482,7 @@ Friend Class AU7x8207
 
     Public Overloads Overrides Function Test(ByRef result As Client.Plugin.Interfaces.AssignedUnit.Result) As Client.Plugin.Base.AssignedUnit.ReadyState
 
-        DebutTrace(Me.GetType().ToString(), "Test")
+        TraceHelp.DebutTrace(Me.GetType().ToString(), "Test")
         result = New Client.Plugin.Interfaces.AssignedUnit.Result()
 
         Try
@@ -492,7 +492,7 @@ Friend Class AU7x8207
             If (DirectCast(Me.pioResources, ResourceManager).ConnectionType = 0) Then
                 result.Score = 0
                 result.Message = DirectCast(Me.pioResources, ResourceManager).GetStringValue("Html_Response_SRF_NotConnection")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             Else
                 ' When no rule matches, getTechnimartRule returns Nothing and reading Enabled
                 ' throws. The general handler then rethrows that as a Test_Error exception.
@@ -501,7 +501,7 @@ Friend Class AU7x8207
                     result.Score = 0
                     result.Message = AuResources.GetStringValue("Html_Response_SRF")
 
-                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
 
             End If
@@ -513,7 +513,7 @@ Friend Class AU7x8207
 
         Catch exp As Common.Exceptions.WindowsApplicationException
 
-            FinTrace(Me.GetType().ToString(), "Test")
+            TraceHelp.FinTrace(Me.GetType().ToString(), "Test")
 
             Throw
 
@@ -535,23 +535,23 @@ Friend Class AU7x8207
                         ) _
                      )
 
-            FinTrace(Me.GetType().ToString(), "Test")
+            TraceHelp.FinTrace(Me.GetType().ToString(), "Test")
 
             Throw windowsAppException
 
         End Try
 
-        FinTrace(Me.GetType().ToString(), "Test")
+        TraceHelp.FinTrace(Me.GetType().ToString(), "Test")
 
         ' Test returns Ready directly and does not call the base Test.
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As Client.Plugin.Base.AssignedUnit.ReadyState
 
         Dim tempReadyState As Client.Plugin.Base.AssignedUnit.ReadyState
         Dim targetFolder As MSOutlook.MAPIFolder = Nothing
-        DebutTrace(Me.GetType().ToString(), "TestComplete")
+        TraceHelp.DebutTrace(Me.GetType().ToString(), "TestComplete")
 
 
         Try
@@ -560,9 +560,9 @@ Friend Class AU7x8207
 
             ' A NotReady state returns without restoring the registry. Any other non-ready
             ' state restores the values saved in PreInit before returning.
-            If Not tempReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not tempReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
-                If Not tempReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.NotReady Then
+                If Not tempReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
 
                     My.Component.TestComplete.RestoreRegistryValues(userParams)
 
@@ -606,7 +606,7 @@ Friend Class AU7x8207
 
             tempReadyState = My.Component.TestComplete.FinalTasks(Paths)
 
-            If Not tempReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not tempReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Return tempReadyState
 
@@ -614,7 +614,7 @@ Friend Class AU7x8207
 
         Catch exp As Common.Exceptions.WindowsApplicationException
 
-            FinTrace(Me.GetType().ToString(), "TestComplete")
+            TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
 
             Throw
 
@@ -636,13 +636,13 @@ Friend Class AU7x8207
                         ) _
                      )
 
-            FinTrace(Me.GetType().ToString(), "TestComplete")
+            TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
 
             Throw windowsAppException
 
         End Try
 
-        FinTrace(Me.GetType().ToString(), "TestComplete")
+        TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
 
         Return MyBase.TestComplete()
 
@@ -653,7 +653,7 @@ Friend Class AU7x8207
     ''' </summary>
     Private Sub deleteTechnimartRule(ruleName As String)
 
-        DebutTrace(Me.GetType().ToString(), _
+        TraceHelp.DebutTrace(Me.GetType().ToString(), _
                    "deleteJALRALORRule")
 
         Try
@@ -678,7 +678,7 @@ Friend Class AU7x8207
 
 
 
-        FinTrace(Me.GetType().ToString(), _
+        TraceHelp.FinTrace(Me.GetType().ToString(), _
                  "deleteJALRALORRule")
 
     End Sub
@@ -688,7 +688,7 @@ Friend Class AU7x8207
     ''' </summary>
     Private Function getTechnimartRule(ruleName As String) As MSOutlook.Rule
 
-        DebutTrace(Me.GetType().ToString(), _
+        TraceHelp.DebutTrace(Me.GetType().ToString(), _
                    "getJALRALORRule")
 
         Try
@@ -702,7 +702,7 @@ Friend Class AU7x8207
                 ' Names are compared case-insensitively and the first match is returned.
                 ' Nothing is returned when no rule matches or when reading the rules throws.
                 If tmpRule.Name.ToLower() = ruleName.ToLower Then
-                    FinTrace(Me.GetType().ToString(), _
+                    TraceHelp.FinTrace(Me.GetType().ToString(), _
                              "getJALRALORRule")
 
                     Return tmpRule
@@ -710,7 +710,7 @@ Friend Class AU7x8207
 
             Next
 
-            FinTrace(Me.GetType().ToString(), _
+            TraceHelp.FinTrace(Me.GetType().ToString(), _
                      "getJALRALORRule")
 
             Return Nothing
@@ -728,7 +728,7 @@ Friend Class AU7x8207
     ''' </summary>
     Private Sub createTechnimartRule(ruleName As String, targetFolder As MSOutlook.MAPIFolder, textBody As String)
 
-        DebutTrace(Me.GetType().ToString(), _
+        TraceHelp.DebutTrace(Me.GetType().ToString(), _
                    "createJALRALORRule")
 
         Try
@@ -760,7 +760,7 @@ Friend Class AU7x8207
 
         End Try
 
-        FinTrace(Me.GetType().ToString(), _
+        TraceHelp.FinTrace(Me.GetType().ToString(), _
                  "createJALRALORRule")
 
     End Sub

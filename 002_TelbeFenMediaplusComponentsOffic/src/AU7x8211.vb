@@ -66,18 +66,18 @@ Friend Class AU7x8211
             temp = My.Component.PreInit.initAU(Me.Resources)
             ' Each check stops PreInit at the first state that is not Ready, and that state is
             ' returned to the caller unchanged.
-            If Not temp.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not temp.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return temp
             End If
 
             temp = My.Component.PreInit.IsValidApplication()
-            If Not temp.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not temp.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return temp
             End If
 
             temp = My.Component.PreInit.IsDialogBoxClosed
 
-            If Not temp.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not temp.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return temp
             End If
 
@@ -87,13 +87,13 @@ Friend Class AU7x8211
             My.Component.PreInit.SaveRegistryValues(userParameters)
 
             temp = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Me.Paths)
-            If Not temp.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not temp.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return temp
             End If
 
             temp = My.Component.PreInit.isCorrectAccount()
 
-            If Not temp.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not temp.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return temp
             End If
 
@@ -105,7 +105,7 @@ Friend Class AU7x8211
             common.displayExplorer(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderInbox, Microsoft.Office.Interop.Outlook.OlWindowState.olMaximized)
 
             temp = My.Component.PreInit.FinalTasks()
-            If Not temp.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not temp.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return temp
             End If
@@ -145,7 +145,7 @@ Friend Class AU7x8211
             Dim retour As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
 
             retour = My.Component.Init.CommonTasks
-            If Not retour.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not retour.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
                 Return retour
             End If
@@ -197,7 +197,7 @@ Friend Class AU7x8211
             Dim retour As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
 
             retour = My.Component.InitComplete.CommonTasks()
-            If Not retour.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not retour.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return retour
             End If
@@ -207,7 +207,7 @@ Friend Class AU7x8211
             deleteJalralorSignature()
 
             retour = My.Component.InitComplete.FinalTasks(True)
-            If Not retour.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not retour.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return retour
             End If
@@ -246,12 +246,12 @@ Friend Class AU7x8211
             Dim retour As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
 
             retour = My.Component.PreTest.CommonTasks
-            If Not retour.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not retour.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return retour
             End If
 
             retour = My.Component.PreTest.hasExplorer
-            If Not retour.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not retour.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return retour
             End If
 
@@ -259,14 +259,14 @@ Friend Class AU7x8211
             My.Component.ApplicationManager.Activate(False)
 
             retour = My.Component.PreTest.isValidSignature
-            If Not retour.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not retour.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return retour
             End If
 
             '***FIN CODE PERSO !! ***
 
             retour = My.Component.PreTest.FinalTasks()
-            If Not retour.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not retour.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return retour
             End If
@@ -324,7 +324,7 @@ Friend Class AU7x8211
 
                 result.Score = 0
                 result.Message = CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_SRF")
-                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             ' This line is reached only when at least one of the two folders exists.
             result.Score = 100
@@ -342,7 +342,7 @@ Friend Class AU7x8211
             Throw windowsAppException
         End Try
         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Test")
-        Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 #End Region
 
@@ -360,11 +360,11 @@ Friend Class AU7x8211
             Dim retour As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
 
             retour = My.Component.TestComplete.CommonTasks
-            If Not retour.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not retour.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Registry values are restored on every non-ready outcome except CannotBeTested.
                 ' In that case the early return also skips RestoreParamUser and the signature
                 ' cleanup.
-                If Not retour.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.CannotBeTested Then
+                If Not retour.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
                 Return retour
@@ -381,7 +381,7 @@ Friend Class AU7x8211
             ' Paths is passed here so the final tasks can act on the exercise's working folders.
             retour = My.Component.TestComplete.FinalTasks(Paths)
 
-            If Not retour.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Not retour.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return retour
             End If
 

@@ -99,18 +99,18 @@ Friend Class AU7x8212
 
             ' Each step returns its non-Ready state at once. Later steps, including the
             ' registry and user-parameter saves that TestComplete restores, then do not run.
-            If (Not preinitResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready) Then Return preinitResult
+            If (Not preinitResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok) Then Return preinitResult
 
             ' Vérifier que l'application a été lancée
             preinitResult = My.Component.PreInit.IsValidApplication()
-            If (Not preinitResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready) Then Return preinitResult
+            If (Not preinitResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok) Then Return preinitResult
 
             ' Suppression du template ainsi que du fichier issu du mail
             common.emptyTheFolder(Paths.Workingfolder)
 
             ' Fermer les messages d'attente
             preinitResult = My.Component.PreInit.IsDialogBoxClosed()
-            If (Not preinitResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready) Then Return preinitResult
+            If (Not preinitResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok) Then Return preinitResult
 
             ' Sauvegarde des valeurs clés de registre
             My.Component.PreInit.SaveRegistryValues(userParameters)
@@ -122,11 +122,11 @@ Friend Class AU7x8212
             ' l'AU )
             ' ------------------------------------------------------------------------------------------------------------------------------------
             preinitResult = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Paths)
-            If (Not preinitResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready) Then Return preinitResult
+            If (Not preinitResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok) Then Return preinitResult
 
             ' Vérifier que le compte sur lequel se connecte l'apprenant est bien le compte par défaut (vert)
             preinitResult = My.Component.PreInit.isCorrectAccount()
-            If (Not preinitResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready) Then Return preinitResult
+            If (Not preinitResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok) Then Return preinitResult
 
             'Sauvegarder les paramètres Utilisateur
             My.Component.PreInit.SaveParamUser(userParameters)
@@ -139,7 +139,7 @@ Friend Class AU7x8212
 
             ' PreInit commun à tous les AU
             preinitResult = My.Component.PreInit.FinalTasks()
-            If (Not preinitResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (Not preinitResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return preinitResult
             End If
@@ -184,7 +184,7 @@ Friend Class AU7x8212
             ' On effectue le preinit des tâches communes à tous les AU
             Dim preinitResult As AssignedUnit.ReadyState = My.Component.Init.CommonTasks()
 
-            If (Not preinitResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (Not preinitResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 'Si le preinit échoue alors on ferme le composant
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
                 Return preinitResult
@@ -244,7 +244,7 @@ Friend Class AU7x8212
             ' On effectue le preinitComplete des tâches communes à tous les AU
             Dim preinitResult As AssignedUnit.ReadyState = My.Component.InitComplete.CommonTasks()
 
-            If (Not preinitResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (Not preinitResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 'Si le preinitComplete échoue alors on ferme le composant
                 TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return preinitResult
@@ -322,7 +322,7 @@ Friend Class AU7x8212
             preinitResult = My.Component.InitComplete.FinalTasks(True)
 
 
-            If (Not preinitResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (Not preinitResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return preinitResult
             End If
@@ -360,10 +360,10 @@ Friend Class AU7x8212
 
             ' On effectue le preinit des tâches communes à tous les AU
             Dim preinitResult As AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks()
-            If (Not preinitResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready) Then Return preinitResult
+            If (Not preinitResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok) Then Return preinitResult
 
             preinitResult = My.Component.PreTest.hasExplorer()
-            If (Not preinitResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready) Then Return preinitResult
+            If (Not preinitResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok) Then Return preinitResult
 
             'Activer la fenêtre de l'application.
             My.Component.ApplicationManager.Activate(False)
@@ -372,7 +372,7 @@ Friend Class AU7x8212
             preinitResult = My.Component.PreTest.FinalTasks()
 
 
-            If (Not preinitResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (Not preinitResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return preinitResult
             End If
@@ -424,7 +424,7 @@ Friend Class AU7x8212
             If (Not File.Exists(action)) Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
 
@@ -432,7 +432,7 @@ Friend Class AU7x8212
             If (Me.isCorrectTemplate(action) = False) Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'Effectue la vérification à la fermeture du premier mail.
@@ -440,7 +440,7 @@ Friend Class AU7x8212
                 ' isMailClosed is False while any open mail has initDate as its creation time.
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'Effectue la vérification pour savoir si le mail appartient au template.
@@ -450,7 +450,7 @@ Friend Class AU7x8212
                 ' the marker is therefore counted as one opened from the template.
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' This is reached only when all four checks passed. The score is never between 0
@@ -469,7 +469,7 @@ Friend Class AU7x8212
             Throw ex2
         End Try
         TraceHelp.FinTrace(Me.GetType().ToString(), "Test")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -493,10 +493,10 @@ Friend Class AU7x8212
         Try
             Dim preTestResult As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks()
 
-            If (Not preTestResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (Not preTestResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 ' When CommonTasks is not Ready, the rest of the cleanup is skipped. Registry
                 ' values are still restored unless the step was Skipped.
-                If (preTestResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Skipped) Then
+                If (preTestResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
 
@@ -555,7 +555,7 @@ Friend Class AU7x8212
             My.Component.TestComplete.RestoreRegistryValues(userParameters)
 
             Dim testCompleteResult As AssignedUnit.ReadyState = My.Component.TestComplete.FinalTasks(Paths)
-            If (Not testCompleteResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (Not testCompleteResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Return testCompleteResult
             End If
 

@@ -69,15 +69,15 @@ Friend Class AU7x8213
         Try
             'chargement des ressources spécifiques de l'AU
             Dim res As AssignedUnit.ReadyState = My.Component.PreInit.initAU(Resources)
-            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then Return res
+            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return res
 
             'Vérifie que l'application est bien Outlook 
             res = My.Component.PreInit.IsValidApplication()
-            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then Return res
+            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return res
 
             'Vérifie si boite de dialogue ouverte ou non
             res = My.Component.PreInit.IsDialogBoxClosed()
-            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then Return res
+            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return res
 
             'sauvegarde de la configuration avant l'exécution de l'AU
             My.Component.PreInit.SaveRegistryValues(userParameters)
@@ -85,11 +85,11 @@ Friend Class AU7x8213
             ' Registry values are already saved at this point, so a not-ready return from here on
             ' still leaves a snapshot that TestComplete can restore.
             res = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Paths)
-            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then Return res
+            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return res
 
             'on teste si les comptes sont OK
             res = My.Component.PreInit.isCorrectAccount()
-            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then Return res
+            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return res
 
             'on sauvegarde les paramètres de l'utilisateur.
             My.Component.PreInit.SaveParamUser(userParameters)
@@ -99,7 +99,7 @@ Friend Class AU7x8213
 
             'tâches d'initialisation à la fin
             res = My.Component.PreInit.FinalTasks()
-            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return res
             End If
@@ -134,7 +134,7 @@ Friend Class AU7x8213
         Try
 
             Dim res As AssignedUnit.ReadyState = My.Component.Init.CommonTasks
-            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return res
             End If
@@ -193,7 +193,7 @@ Friend Class AU7x8213
         Try
             'vérifie si l'utilisateur à corrigé l'AU
             Dim res As AssignedUnit.ReadyState = My.Component.InitComplete.CommonTasks
-            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return res
             End If
@@ -207,7 +207,7 @@ Friend Class AU7x8213
             ' The working folder is emptied before this call, after Init has already built the
             ' items.
             res = My.Component.InitComplete.FinalTasks(True)
-            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return res
             End If
@@ -238,11 +238,11 @@ Friend Class AU7x8213
 
         Try
             Dim res As AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks
-            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then Return res
+            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return res
 
             'vérifie si un explorateur est ouvert
             res = My.Component.PreTest.hasExplorer()
-            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then Return res
+            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return res
 
             ' The application is activated before its active explorer is read, so the next check
             ' sees the current window.
@@ -250,26 +250,26 @@ Friend Class AU7x8213
 
             'vérifie si un explorateur correct est actif
             res = My.Component.PreTest.hasCorrectExplorer(My.Component.ApplicationManager.Application.ActiveExplorer, Microsoft.Office.Interop.Outlook.OlItemType.olMailItem)
-            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then Return res
+            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return res
 
             'récupère le dossier JALRALOR
             jalralorFolder = jalralorManager.getJalralorExerciseFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderInbox)
 
             res = My.Component.PreTest.FolderExists(jalralorFolder)
-            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then Return res
+            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return res
 
             res = My.Component.PreTest.isFolderActive(jalralorFolder)
-            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then Return res
+            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return res
 
             res = My.Component.PreTest.isJalralorFolderNumberItemsCorrect(jalralorFolder)
-            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then Return res
+            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return res
 
             ' Test reads this tagged item directly, so its presence is confirmed here.
             res = My.Component.PreTest.hasCorrectItemInFolder("mail-4", jalralorFolder, True)
-            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then Return res
+            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return res
 
             res = My.Component.PreTest.FinalTasks()
-            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return res
             End If
@@ -306,7 +306,7 @@ Friend Class AU7x8213
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
                 ' Returns here without reaching the closing trace at the end.
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             Else
                 result.Score = 100
                 result.Message = My.Component.Resources.AuResources.HtmlWellDone
@@ -327,7 +327,7 @@ Friend Class AU7x8213
         End Try
 
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
     ''' <summary>
@@ -339,10 +339,10 @@ Friend Class AU7x8213
 
         Try
             Dim res As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks
-            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On Cancelled, the registry snapshot is not restored. On any other not-ready
                 ' state it is, but the user parameters and the view are left as they are.
-                If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Cancelled Then
+                If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
                 Return res
@@ -359,7 +359,7 @@ Friend Class AU7x8213
 
             ' Paths is passed so that final cleanup can use the same folders that Init used.
             res = My.Component.TestComplete.FinalTasks(Paths)
-            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then Return res
+            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return res
 
         Catch exp As Common.Exceptions.WindowsApplicationException
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -76,17 +76,17 @@ Friend Class AU7x8215
             ' application, dialog and common checks have passed.
             Dim result As AssignedUnit.ReadyState = My.Component.PreInit.initAU(Resources)
 
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return result
             End If
 
             result = My.Component.PreInit.IsValidApplication()
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return result
             End If
 
             result = My.Component.PreInit.IsDialogBoxClosed()
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return result
             End If
 
@@ -94,12 +94,12 @@ Friend Class AU7x8215
             My.Component.PreInit.SaveRegistryValues(userParameters)
             'commun tasks
             result = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Paths)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return result
             End If
 
             result = My.Component.PreInit.isCorrectAccount()
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return result
             End If
 
@@ -109,7 +109,7 @@ Friend Class AU7x8215
             common.displayExplorer(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderInbox, Microsoft.Office.Interop.Outlook.OlWindowState.olMaximized)
 
             result = My.Component.PreInit.FinalTasks()
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return result
             End If
@@ -140,7 +140,7 @@ Friend Class AU7x8215
         Try
 
             Dim result As ReadyState = My.Component.Init.CommonTasks()
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return result
             End If
@@ -218,7 +218,7 @@ Friend Class AU7x8215
             ' do the quick common tasks here or explicitely call methods of the component
             ' Use the return of the common itincomplete to customize the sequence
             Dim result As ReadyState = My.Component.InitComplete.CommonTasks
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return result
             End If
@@ -233,7 +233,7 @@ Friend Class AU7x8215
             jalralorMail.Move(folderTech)
 
             result = My.Component.InitComplete.FinalTasks(True)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return result
             End If
@@ -258,13 +258,13 @@ Friend Class AU7x8215
 
             ' this the first call during a test execution, nothing but the mandatory quick common tasks here
             Dim result As ReadyState = My.Component.PreTest.CommonTasks()
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return result
             End If
             ' Without an explorer window, this returns before Outlook is brought to the
             ' foreground.
             result = My.Component.PreTest.hasExplorer()
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return result
             End If
             ' Switch Outlook to the foreground
@@ -272,7 +272,7 @@ Friend Class AU7x8215
 
             ' call the last common tasks that should be very short
             result = My.Component.PreTest.FinalTasks()
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
@@ -316,14 +316,14 @@ Friend Class AU7x8215
             If (Not testFileInfo.Exists) Then
                 result.Score = 0
                 result.Message = AuResources.GetStringValue("Html_Response_SRF")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyOk)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             ' The size must match exactly. If var_filesize is "1024", a file of 1023 or 1025 bytes
             ' fails. A value that is not numeric throws here and is reported as a Test error.
             If (testFileInfo.Length <> CLng(AuResources.GetStringValue("var_filesize"))) Then
                 result.Score = 0
                 result.Message = AuResources.GetStringValue("Html_Response_A")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyOk)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             result.Score = 100
@@ -341,7 +341,7 @@ Friend Class AU7x8215
             Throw unitEX
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "Test")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyOk)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As AssignedUnit.ReadyState
@@ -351,13 +351,13 @@ Friend Class AU7x8215
             Dim result As ReadyState = My.Component.TestComplete.CommonTasks()
             ' When the common tasks fail, only the files are closed and the registry restored. The
             ' folders, view and user settings are left as they are.
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 result = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.Workingfolder, Paths.TemplateFolder, AuResources)
-                If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+                If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     TraceHelp.FinTrace("FinalTasks", "TestComplete")
                     Return result
                 End If
-                If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Reboot Then
+                If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
                 Return result
@@ -435,13 +435,13 @@ Friend Class AU7x8215
             If needCleanNoPst = False Then
 
                 result = My.Component.TestComplete.FinalTasks(Paths)
-                If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+                If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     Return result
                 End If
 
             Else
                 result = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.Workingfolder, Paths.TemplateFolder, AuResources)
-                If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyOk Then
+                If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     TraceHelp.FinTrace("FinalTasks", "TestComplete")
                     Return result
                 End If

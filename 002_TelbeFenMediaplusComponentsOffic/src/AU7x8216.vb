@@ -12,7 +12,7 @@ Friend Class AU7x8216
     Private userParameters As New UserParameters
     Private jalralorManager As New JalralorFolderManager
 
-    Private common As New Common
+    Private common As New Tools.Common
     Private dialogBox As New DialogBox
 
     ''' <summary>
@@ -69,7 +69,7 @@ Friend Class AU7x8216
     End Property
 
     Public Overrides Function PreInit() As Client.Plugin.Base.AssignedUnit.ReadyState
-        DebutTrace(Me.GetType.ToString, "PreInit")
+        TraceHelp.DebutTrace(Me.GetType.ToString, "PreInit")
         Try
             'Initialisation des ressources
             Dim Readystate As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.PreInit.initAU(Resources)
@@ -111,29 +111,29 @@ Friend Class AU7x8216
 
             Readystate = My.Component.PreInit.FinalTasks()
             If Readystate.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                FinTrace(Me.GetType.ToString, "PreInit")
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return Readystate
             End If
         Catch ex As WindowsApplicationException
-            FinTrace(Me.GetType.ToString, "PreInit")
+            TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
             Throw
         Catch ex As Exception
             Dim eEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " + Me.GetType.ToString, ex)
             eEx.ErrorNumber = enuExceptionNumber.AU7x8216_PreInit_Error
             Trace.TraceError("Error : " + eEx.ToString)
-            FinTrace(Me.GetType.ToString, "PreInit")
+            TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
             Throw eEx
         End Try
-        FinTrace(Me.GetType.ToString, "PreInit")
+        TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
         Return MyBase.PreInit()
     End Function
 
     Public Overrides Function Init() As Client.Plugin.Base.AssignedUnit.ReadyState
-        DebutTrace(Me.GetType.ToString, "Init")
+        TraceHelp.DebutTrace(Me.GetType.ToString, "Init")
         Try
             Dim Readystate As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.Init.CommonTasks
             If Readystate.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                FinTrace(Me.GetType.ToString, "Init")
+                TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return Readystate
             End If
 
@@ -145,51 +145,51 @@ Friend Class AU7x8216
 
             My.Component.Init.FinalTasks()
         Catch ex As WindowsApplicationException
-            FinTrace(Me.GetType.ToString, "Init")
+            TraceHelp.FinTrace(Me.GetType.ToString, "Init")
             Throw
         Catch ex As Exception
             Dim eEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " + Me.GetType.ToString, ex)
             eEx.ErrorNumber = enuExceptionNumber.AU7x8216_Init_Error
             Trace.TraceError("Error : " + eEx.ToString)
-            FinTrace(Me.GetType.ToString, "Init")
+            TraceHelp.FinTrace(Me.GetType.ToString, "Init")
             Throw eEx
         Finally
         End Try
-        FinTrace(Me.GetType.ToString, "Init")
+        TraceHelp.FinTrace(Me.GetType.ToString, "Init")
         Return MyBase.Init()
     End Function
 
 
     Public Overrides Function InitComplete() As Client.Plugin.Base.AssignedUnit.ReadyState
-        DebutTrace(Me.GetType.ToString, "InitComplete")
+        TraceHelp.DebutTrace(Me.GetType.ToString, "InitComplete")
         Try
             Dim Readystate As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.InitComplete.CommonTasks
             If Readystate.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                FinTrace(Me.GetType.ToString, "InitComplete")
+                TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return Readystate
             End If
 
             Readystate = My.Component.InitComplete.FinalTasks(True)
             If Readystate.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                FinTrace(Me.GetType.ToString, "InitComplete")
+                TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return Readystate
             End If
         Catch ex As WindowsApplicationException
-            FinTrace(Me.GetType.ToString, "InitComplete")
+            TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
             Throw
         Catch ex As Exception
             Dim eEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " + Me.GetType.ToString, ex)
             eEx.ErrorNumber = enuExceptionNumber.AU7x8216_InitComplete_Error
             Trace.TraceError("Error : " + eEx.ToString)
-            FinTrace(Me.GetType.ToString, "InitComplete")
+            TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
             Throw eEx
         End Try
-        FinTrace(Me.GetType.ToString, "InitComplete")
+        TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
         Return MyBase.InitComplete()
     End Function
 
     Public Overrides Function PreTest() As Client.Plugin.Base.AssignedUnit.ReadyState
-        DebutTrace(Me.GetType.ToString, "PreTest")
+        TraceHelp.DebutTrace(Me.GetType.ToString, "PreTest")
         Try
             Dim Readystate As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks()
             If Readystate.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
@@ -205,26 +205,26 @@ Friend Class AU7x8216
 
             Readystate = My.Component.PreTest.FinalTasks()
             If Readystate.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                FinTrace(Me.GetType.ToString, "PreTest")
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return Readystate
             End If
         Catch ex As WindowsApplicationException
-            FinTrace(Me.GetType.ToString, "PreTest")
+            TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw
         Catch ex As Exception
             Dim eEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " + Me.GetType.ToString, ex)
             eEx.ErrorNumber = enuExceptionNumber.AU7x8216_PreTest_Error
             Trace.TraceError("Error : " + eEx.ToString)
-            FinTrace(Me.GetType.ToString, "PreTest")
+            TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw eEx
         End Try
 
-        FinTrace(Me.GetType.ToString, "PreTest")
+        TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return MyBase.PreTest()
     End Function
 
     Public Overrides Function Test(ByRef result As Client.Plugin.Interfaces.AssignedUnit.Result) As Client.Plugin.Base.AssignedUnit.ReadyState
-        DebutTrace(Me.GetType.ToString, "Test")
+        TraceHelp.DebutTrace(Me.GetType.ToString, "Test")
         result = New Client.Plugin.Interfaces.AssignedUnit.Result
 
         Try
@@ -267,29 +267,29 @@ Friend Class AU7x8216
 
 
         Catch ex As WindowsApplicationException
-            FinTrace(Me.GetType.ToString, "Test")
+            TraceHelp.FinTrace(Me.GetType.ToString, "Test")
             Throw
         Catch ex As Exception
             Dim eEx As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " + Me.GetType.ToString, ex)
             eEx.ErrorNumber = enuExceptionNumber.AU7x8216_Test_Error
             Trace.TraceError("Error : " + eEx.ToString)
-            FinTrace(Me.GetType.ToString, "Test")
+            TraceHelp.FinTrace(Me.GetType.ToString, "Test")
             Throw eEx
         End Try
-        FinTrace(Me.GetType.ToString, "Test")
+        TraceHelp.FinTrace(Me.GetType.ToString, "Test")
         Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
 
     Public Overrides Function TestComplete() As Client.Plugin.Base.AssignedUnit.ReadyState
-        DebutTrace(Me.GetType.ToString, "TestComplete")
+        TraceHelp.DebutTrace(Me.GetType.ToString, "TestComplete")
         Try
             Dim Readystate As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks
             If Readystate.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On IncorrectConfiguration the registry values are left untouched. Any other
                 ' failure still restores them, but user parameters are restored only when the
                 ' common tasks succeed.
-                If Readystate.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.IncorrectConfiguration Then
+                If Readystate.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
                 Return Readystate
@@ -307,16 +307,16 @@ Friend Class AU7x8216
             End If
 
         Catch ex As WindowsApplicationException
-            FinTrace(Me.GetType.ToString, "TestComplete")
+            TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw
         Catch ex As Exception
             Dim eEx As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " + Me.GetType.ToString, ex)
             eEx.ErrorNumber = enuExceptionNumber.AU7x8216_TestComplete_Error
             Trace.TraceError("Error : " + eEx.ToString)
-            FinTrace(Me.GetType.ToString, "TestComplete")
+            TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw eEx
         End Try
-        FinTrace(Me.GetType.ToString, "TestComplete")
+        TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete()
     End Function
 End Class

@@ -77,24 +77,24 @@ Friend Class AU7x8304
         TraceHelp.DebutTrace(Me.GetType.ToString, "PreInit")
 
         Try
-            Dim tmpReadyState As AssignedUnit.ReadyState
+            Dim tmpReadyState As ReadyState
 
             ' Init. de l'autom. et des variables globales
             tmpReadyState = My.Component.PreInit.initAU(Resources)
 
-            If tmpReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Loaded Then
+            If tmpReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return tmpReadyState
             End If
 
             ' Vérification que le logiciel est compatible
             tmpReadyState = My.Component.PreInit.IsValidApplication
-            If tmpReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Loaded Then
+            If tmpReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return tmpReadyState
             End If
 
             ' check if dialogbox is closed
             tmpReadyState = My.Component.PreInit.IsDialogBoxClosed()
-            If tmpReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Loaded Then
+            If tmpReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return tmpReadyState
             End If
 
@@ -106,13 +106,13 @@ Friend Class AU7x8304
             ' Suppression dossier enclours et envoyés
             ' Suppression signature
             tmpReadyState = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Paths)
-            If tmpReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Loaded Then
+            If tmpReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return tmpReadyState
             End If
 
             'Verify if the account is the correct account
             tmpReadyState = My.Component.PreInit.isCorrectAccount()
-            If tmpReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Loaded Then
+            If tmpReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return tmpReadyState
             End If
 
@@ -120,11 +120,11 @@ Friend Class AU7x8304
             My.Component.PreInit.SaveParamUser(userParameters)
 
             ' Affichage de l'onglet "calendrier" en mode plein ecran
-            common.displayExplorer(outlook.OlDefaultFolders.olFolderCalendar, outlook.OlWindowState.olMaximized)
+            common.displayExplorer(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderCalendar, Microsoft.Office.Interop.Outlook.OlWindowState.olMaximized)
 
 
             tmpReadyState = My.Component.PreInit.FinalTasks()
-            If tmpReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Loaded Then
+            If tmpReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return tmpReadyState
             End If
@@ -158,10 +158,10 @@ Friend Class AU7x8304
 
         TraceHelp.DebutTrace(Me.GetType.ToString, "Init")
         Try
-            Dim tmpReadyState As AssignedUnit.ReadyState
+            Dim tmpReadyState As ReadyState
 
             tmpReadyState = My.Component.Init.CommonTasks()
-            If tmpReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Loaded Then
+            If tmpReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return tmpReadyState
             End If
@@ -172,7 +172,7 @@ Friend Class AU7x8304
             folder.DestinationFolder = Paths.Workingfolder
 
             ' Shows the default calendar folder in the current explorer before FinalTasks runs.
-            common.displayFolder(My.Component.ApplicationManager.Application.GetNamespace("MAPI").GetDefaultFolder(outlook.OlDefaultFolders.olFolderCalendar))
+            common.displayFolder(My.Component.ApplicationManager.Application.GetNamespace("MAPI").GetDefaultFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderCalendar))
 
 
             ' Annulation et effacement des modifications faites outlook quelconque et sauvegarde explorer pour contourner pb stockge dialogbox registre (le stockage de la dialogbox etait fait avec l'ancien explorer dofus)
@@ -206,15 +206,15 @@ Friend Class AU7x8304
         TraceHelp.DebutTrace(Me.GetType.ToString, "InitComplete")
 
         Try
-            Dim tmpReadyState As AssignedUnit.ReadyState
+            Dim tmpReadyState As ReadyState
 
             tmpReadyState = My.Component.InitComplete.CommonTasks()
-            If tmpReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Loaded Then
+            If tmpReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return tmpReadyState
             End If
             tmpReadyState = My.Component.InitComplete.FinalTasks(True)
-            If tmpReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Loaded Then
+            If tmpReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return tmpReadyState
             End If
@@ -247,17 +247,17 @@ Friend Class AU7x8304
         TraceHelp.DebutTrace(Me.GetType.ToString, "PreTest")
 
         Try
-            Dim tmpReadyState As AssignedUnit.ReadyState
+            Dim tmpReadyState As ReadyState
 
 
             tmpReadyState = My.Component.PreTest.CommonTasks()
-            If tmpReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Loaded Then
+            If tmpReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return tmpReadyState
             End If
 
             ' Vérifier qu'il y a bien un explorer ouvert
             tmpReadyState = My.Component.PreTest.hasExplorer
-            If tmpReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Loaded Then
+            If tmpReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return tmpReadyState
             End If
 
@@ -267,7 +267,7 @@ Friend Class AU7x8304
 
 
             tmpReadyState = My.Component.PreTest.FinalTasks()
-            If tmpReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Loaded Then
+            If tmpReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return tmpReadyState
             End If
@@ -321,7 +321,7 @@ Friend Class AU7x8304
             If dialoxboxhwnd.ToInt32 = 0 Then 'dialogbox closed
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Loaded)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' The dialog is brought to the front before its contents are inspected through
@@ -334,7 +334,7 @@ Friend Class AU7x8304
             If (uimanager.isVisibleCalendarOptions(dialoxboxhwnd) = False) Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Loaded)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' Full marks only when both checks above have passed.
@@ -357,7 +357,7 @@ Friend Class AU7x8304
 
         TraceHelp.FinTrace(Me.GetType.ToString, "Test")
 
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Loaded)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -370,13 +370,13 @@ Friend Class AU7x8304
         TraceHelp.DebutTrace(Me.GetType.ToString, "TestComplete")
 
         Try
-            Dim tmpReadyState As AssignedUnit.ReadyState
+            Dim tmpReadyState As ReadyState
 
             tmpReadyState = My.Component.TestComplete.CommonTasks
             ' When CommonTasks fails, registry values are still restored unless the state is
             ' LoadedSuccessfully. User parameters are not restored on this path.
-            If tmpReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Loaded Then
-                If tmpReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.LoadedSuccessfully Then
+            If tmpReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                If tmpReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
 
                 End If
@@ -395,7 +395,7 @@ Friend Class AU7x8304
             ' Suppression dossier enclours et envoyés
             ' Suppression signature
             tmpReadyState = My.Component.TestComplete.FinalTasks(Paths)
-            If tmpReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Loaded Then
+            If tmpReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return tmpReadyState
             End If
 

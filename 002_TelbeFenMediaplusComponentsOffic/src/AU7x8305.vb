@@ -59,17 +59,17 @@ Class AU7x8305
 
         Try
             Dim readyState As ReadyState = My.Component.PreInit.initAU(Resources)
-            If readyState.ReadyState <> EnuReadyState.Success Then
+            If readyState.ReadyState <> EnuReadyState.Ok Then
                 Return readyState
             End If
 
             readyState = My.Component.PreInit.IsValidApplication()
-            If readyState.ReadyState <> EnuReadyState.Success Then
+            If readyState.ReadyState <> EnuReadyState.Ok Then
                 Return readyState
             End If
 
             readyState = My.Component.PreInit.IsDialogBoxClosed()
-            If readyState.ReadyState <> EnuReadyState.Success Then
+            If readyState.ReadyState <> EnuReadyState.Ok Then
                 Return readyState
             End If
 
@@ -78,17 +78,17 @@ Class AU7x8305
             My.Component.PreInit.SaveRegistryValues(userParameters)
 
             readyState = My.Component.ApplicationManager.IsPrinterExist()
-            If readyState.ReadyState <> EnuReadyState.Success Then
+            If readyState.ReadyState <> EnuReadyState.Ok Then
                 Return readyState
             End If
 
             readyState = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Paths)
-            If readyState.ReadyState <> EnuReadyState.Success Then
+            If readyState.ReadyState <> EnuReadyState.Ok Then
                 Return readyState
             End If
 
             readyState = My.Component.PreInit.isCorrectAccount()
-            If readyState.ReadyState <> EnuReadyState.Success Then
+            If readyState.ReadyState <> EnuReadyState.Ok Then
                 Return readyState
             End If
 
@@ -99,7 +99,7 @@ Class AU7x8305
             common.displayExplorer(OutlookInterop.OlDefaultFolders.olFolderCalendar, OutlookInterop.OlWindowState.olMaximized)
 
             readyState = My.Component.PreInit.FinalTasks()
-            If readyState.ReadyState <> EnuReadyState.Success Then
+            If readyState.ReadyState <> EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return readyState
             End If
@@ -134,7 +134,7 @@ Class AU7x8305
         TraceHelp.DebutTrace(Me.GetType.ToString(), "Init")
         Try
             Dim readyState As ReadyState = My.Component.Init.CommonTasks()
-            If readyState.ReadyState <> EnuReadyState.Success Then
+            If readyState.ReadyState <> EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "Init")
                 Return readyState
             End If
@@ -178,18 +178,18 @@ Class AU7x8305
             ' The printer is checked again at PreTest, because the exercise is graded on the print
             ' pane.
             Dim readyState As ReadyState = My.Component.ApplicationManager.IsPrinterExist()
-            If readyState.ReadyState <> EnuReadyState.Success Then
+            If readyState.ReadyState <> EnuReadyState.Ok Then
 
                 Return readyState
             End If
 
             readyState = My.Component.PreTest.CommonTasks()
-            If readyState.ReadyState <> EnuReadyState.Success Then
+            If readyState.ReadyState <> EnuReadyState.Ok Then
                 Return readyState
             End If
 
             readyState = My.Component.PreTest.hasExplorer()
-            If readyState.ReadyState <> EnuReadyState.Success Then
+            If readyState.ReadyState <> EnuReadyState.Ok Then
                 Return readyState
             End If
 
@@ -198,13 +198,13 @@ Class AU7x8305
             ' The tagged item must still be in the default calendar. Without it, no selection can
             ' pass IsAppointmentSelected.
             readyState = My.Component.PreTest.hasCorrectItemInFolder("JALRALOR", My.Component.ApplicationManager.Application.GetNamespace("MAPI").GetDefaultFolder(OutlookInterop.OlDefaultFolders.olFolderCalendar), False)
-            If readyState.ReadyState <> EnuReadyState.Success Then
+            If readyState.ReadyState <> EnuReadyState.Ok Then
                 Return readyState
             End If
 
 
             readyState = My.Component.PreTest.FinalTasks()
-            If readyState.ReadyState <> EnuReadyState.Success Then
+            If readyState.ReadyState <> EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
 
                 Return readyState
@@ -245,13 +245,13 @@ Class AU7x8305
             If Not Me.IsAppointmentSelected() Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
-                Return New ReadyState(EnuReadyState.Success)
+                Return New ReadyState(EnuReadyState.Ok)
             End If
 
             If Not Me.isMemoSelected() Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
-                Return New ReadyState(EnuReadyState.Success)
+                Return New ReadyState(EnuReadyState.Ok)
             Else
                 ' The score is all or nothing, either 0 or 100.
                 result.Score = 100
@@ -271,7 +271,7 @@ Class AU7x8305
 
         TraceHelp.FinTrace(Me.GetType.ToString(), "Test")
 
-        Return New ReadyState(EnuReadyState.Success)
+        Return New ReadyState(EnuReadyState.Ok)
     End Function
 #End Region
 
@@ -296,10 +296,10 @@ Class AU7x8305
             End If
 
             readyState = My.Component.TestComplete.CommonTasks()
-            If readyState.ReadyState <> EnuReadyState.Success Then
+            If readyState.ReadyState <> EnuReadyState.Ok Then
                 ' A Warning returns without restoring the registry. Any other failure restores it
                 ' before returning.
-                If readyState.ReadyState <> EnuReadyState.Warning Then
+                If readyState.ReadyState <> EnuReadyState.Ko Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
 
                 End If
@@ -326,7 +326,7 @@ Class AU7x8305
 
             'Final Tasks
             readyState = My.Component.TestComplete.FinalTasks(Me.Paths)
-            If readyState.ReadyState <> EnuReadyState.Success Then
+            If readyState.ReadyState <> EnuReadyState.Ok Then
                 Return readyState
             End If
 

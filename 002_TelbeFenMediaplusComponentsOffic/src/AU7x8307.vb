@@ -101,30 +101,30 @@ Friend Class AU7x8307
             ' Each check returns ByPass to mean "continue". Any other state is returned to the
             ' host at once, and the later steps are skipped.
             Dim ret As ReadyState = My.Component.PreInit.initAU(MyBase.Resources)
-            If ret.ReadyState <> ReadyState.EnuReadyState.ByPass Then Return ret
+            If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then Return ret
 
 
             ret = My.Component.PreInit.IsValidApplication()
-            If ret.ReadyState <> ReadyState.EnuReadyState.ByPass Then Return ret
+            If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then Return ret
 
             ret = My.Component.PreInit.IsDialogBoxClosed()
-            If ret.ReadyState <> ReadyState.EnuReadyState.ByPass Then Return ret
+            If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then Return ret
 
             ' The values saved here are put back in TestComplete, both on the normal path and
             ' when its CommonTasks stops early without Failed.
             My.Component.PreInit.SaveRegistryValues(userParameters)
 
             ret = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Paths)
-            If ret.ReadyState <> ReadyState.EnuReadyState.ByPass Then Return ret
+            If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then Return ret
 
             ret = My.Component.PreInit.isCorrectAccount()
-            If ret.ReadyState <> ReadyState.EnuReadyState.ByPass Then Return ret
+            If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then Return ret
 
             My.Component.PreInit.SaveParamUser(userParameters)
             common.displayExplorer(OutlookInterop.OlDefaultFolders.olFolderContacts, OutlookInterop.OlWindowState.olMaximized)
 
             ret = My.Component.PreInit.FinalTasks()
-            If ret.ReadyState <> ReadyState.EnuReadyState.ByPass Then
+            If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return ret
             End If
@@ -156,7 +156,7 @@ Friend Class AU7x8307
 
         Try
             Dim ret As ReadyState = My.Component.Init.CommonTasks()
-            If ret.ReadyState <> ReadyState.EnuReadyState.ByPass Then
+            If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
                 Return ret
             End If
@@ -200,7 +200,7 @@ Friend Class AU7x8307
         TraceHelp.DebutTrace(Me.GetType().ToString(), "InitComplete")
         Try
             Dim ret As ReadyState = My.Component.InitComplete.CommonTasks()
-            If ret.ReadyState <> ReadyState.EnuReadyState.ByPass Then
+            If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return ret
             End If
@@ -212,7 +212,7 @@ Friend Class AU7x8307
             dateInit = Now()
 
             ret = My.Component.InitComplete.FinalTasks(True)
-            If ret.ReadyState <> ReadyState.EnuReadyState.ByPass Then
+            If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return ret
             End If
@@ -240,27 +240,27 @@ Friend Class AU7x8307
 
         Try
             Dim ret As ReadyState = My.Component.PreTest.CommonTasks()
-            If ret.ReadyState <> ReadyState.EnuReadyState.ByPass Then Return ret
+            If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then Return ret
 
             ret = My.Component.PreTest.hasExplorer()
-            If ret.ReadyState <> ReadyState.EnuReadyState.ByPass Then Return ret
+            If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then Return ret
             ' The application must be active before ActiveExplorer is read, and the explorer
             ' must be showing contact items.
             My.Component.ApplicationManager.Activate(False)
             ret = My.Component.PreTest.hasCorrectExplorer(My.Component.ApplicationManager.Application.ActiveExplorer(), OutlookInterop.OlItemType.olContactItem)
-            If ret.ReadyState <> ReadyState.EnuReadyState.ByPass Then Return ret
+            If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then Return ret
 
 
             ' The exercise folder must still exist and be the active one before grading.
             contactFolder = jalralorManager.getJalralorExerciseFolder(OutlookInterop.OlDefaultFolders.olFolderContacts)
             ret = My.Component.PreTest.FolderExists(contactFolder)
-            If ret.ReadyState <> ReadyState.EnuReadyState.ByPass Then Return ret
+            If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then Return ret
 
             ret = My.Component.PreTest.isFolderActive(contactFolder)
-            If ret.ReadyState <> ReadyState.EnuReadyState.ByPass Then Return ret
+            If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then Return ret
 
             ret = My.Component.PreTest.FinalTasks()
-            If ret.ReadyState <> ReadyState.EnuReadyState.ByPass Then
+            If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return ret
             End If
@@ -297,7 +297,7 @@ Friend Class AU7x8307
             If newDistLists.Count = 0 Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' Saves every new list, including ones still open in a window, so pending edits
@@ -310,7 +310,7 @@ Friend Class AU7x8307
             If taskDistList.Count = 0 Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             Dim openedWindow As IEnumerable(Of OutlookInterop.DistListItem) = (From distList As OutlookInterop.DistListItem In taskDistList _
@@ -329,7 +329,7 @@ Friend Class AU7x8307
             If contactDistList Is Nothing Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             Else
                 If openedDistList.Contains(contactDistList) Then contactDistList.GetInspector.Activate()
             End If
@@ -349,7 +349,7 @@ Friend Class AU7x8307
             Throw WindowsAppEx
         End Try
         TraceHelp.FinTrace(Me.GetType().ToString(), "Test")
-        Return New ReadyState(ReadyState.EnuReadyState.Ready)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
     End Function
 
 #End Region
@@ -359,9 +359,9 @@ Friend Class AU7x8307
         TraceHelp.DebutTrace(Me.GetType().ToString(), "TestComplete")
         Try
             Dim ret As ReadyState = My.Component.TestComplete.CommonTasks()
-            If ret.ReadyState <> ReadyState.EnuReadyState.ByPass Then
+            If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' On an early stop, the saved values are restored unless the state is Failed.
-                If ret.ReadyState <> ReadyState.EnuReadyState.Failed Then My.Component.TestComplete.RestoreRegistryValues(userParameters)
+                If ret.ReadyState <> ReadyState.EnuReadyState.Ko Then My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 Return ret
             End If
 
@@ -415,7 +415,7 @@ Friend Class AU7x8307
             My.Component.TestComplete.RestoreRegistryValues(userParameters)
 
             ret = My.Component.TestComplete.FinalTasks(Paths)
-            If ret.ReadyState <> ReadyState.EnuReadyState.ByPass Then Return ret
+            If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then Return ret
 
         Catch WindowsAppEx As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")

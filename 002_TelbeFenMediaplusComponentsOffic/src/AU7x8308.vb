@@ -57,19 +57,19 @@ Friend Class AU7x8308
         Try
             Dim res As ReadyState
             res = My.Component.PreInit.initAU(Me.Resources)
-            If res.ReadyState <> ReadyState.EnuReadyState.ReadyToExecute Then Return res
+            If res.ReadyState <> ReadyState.EnuReadyState.Ok Then Return res
             res = My.Component.PreInit.IsValidApplication()
-            If res.ReadyState <> ReadyState.EnuReadyState.ReadyToExecute Then Return res
+            If res.ReadyState <> ReadyState.EnuReadyState.Ok Then Return res
             res = My.Component.PreInit.IsDialogBoxClosed()
-            If res.ReadyState <> ReadyState.EnuReadyState.ReadyToExecute Then Return res
+            If res.ReadyState <> ReadyState.EnuReadyState.Ok Then Return res
             'sauvegarde les valeurs de registre pour ne pas déclencher de boîte de dialogue
             My.Component.PreInit.SaveRegistryValues(userParameters)
 
             res = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Me.Paths)
-            If res.ReadyState <> ReadyState.EnuReadyState.ReadyToExecute Then Return res
+            If res.ReadyState <> ReadyState.EnuReadyState.Ok Then Return res
 
             res = My.Component.PreInit.isCorrectAccount()
-            If res.ReadyState <> ReadyState.EnuReadyState.ReadyToExecute Then Return res
+            If res.ReadyState <> ReadyState.EnuReadyState.Ok Then Return res
 
             ' User parameters are saved before the Contacts explorer is shown.
             ' RestoreParamUser in TestComplete undoes this.
@@ -78,7 +78,7 @@ Friend Class AU7x8308
 
 
             res = My.Component.PreInit.FinalTasks()
-            If res.ReadyState <> ReadyState.EnuReadyState.ReadyToExecute Then
+            If res.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return res
             End If
@@ -110,7 +110,7 @@ Friend Class AU7x8308
 
             Dim res As ReadyState
             res = My.Component.Init.CommonTasks()
-            If res.ReadyState <> ReadyState.EnuReadyState.ReadyToExecute Then
+            If res.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return res
             End If
@@ -172,7 +172,7 @@ Friend Class AU7x8308
         Try
             Dim res As ReadyState
             res = My.Component.InitComplete.CommonTasks()
-            If res.ReadyState <> ReadyState.EnuReadyState.ReadyToExecute Then
+            If res.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return res
             End If
@@ -183,7 +183,7 @@ Friend Class AU7x8308
             jalralorManager.applyFolderView("JALRALOR", My.Component.ApplicationManager.Application.ActiveExplorer.CurrentFolder, JalralorFolderManager.viewType.contactPeopleView, JalralorFolderManager.sort.byReceivedDate, False)
 
             res = My.Component.InitComplete.FinalTasks(True)
-            If res.ReadyState <> ReadyState.EnuReadyState.ReadyToExecute Then
+            If res.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return res
             End If
@@ -209,57 +209,57 @@ Friend Class AU7x8308
         Try
             Dim res As ReadyState
             res = My.Component.PreTest.CommonTasks()
-            If res.ReadyState <> ReadyState.EnuReadyState.ReadyToExecute Then
+            If res.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return res
             End If
 
             res = My.Component.PreTest.hasExplorer()
-            If res.ReadyState <> ReadyState.EnuReadyState.ReadyToExecute Then
+            If res.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return res
             End If
 
             ' Outlook is activated before the active explorer is checked for contact items.
             My.Component.ApplicationManager.Activate(False)
             res = My.Component.PreTest.hasCorrectExplorer(My.Component.ApplicationManager.Application.ActiveExplorer, OutlookInterop.OlItemType.olContactItem)
-            If res.ReadyState <> ReadyState.EnuReadyState.ReadyToExecute Then
+            If res.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return res
             End If
 
             'Verifie l'existance de l'item et du dossier 
             myFolder = jalralorManager.getJalralorExerciseFolder(OutlookInterop.OlDefaultFolders.olFolderContacts)
             res = My.Component.PreTest.FolderExists(myFolder)
-            If res.ReadyState <> ReadyState.EnuReadyState.ReadyToExecute Then
+            If res.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return res
             End If
 
             'is folder active?
             res = My.Component.PreTest.isFolderActive(myFolder)
-            If res.ReadyState <> ReadyState.EnuReadyState.ReadyToExecute Then
+            If res.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return res
             End If
 
             'nombre d'item correct?
             res = My.Component.PreTest.isJalralorFolderNumberItemsCorrect(myFolder)
-            If res.ReadyState <> ReadyState.EnuReadyState.ReadyToExecute Then
+            If res.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return res
             End If
 
             'item present?
             res = My.Component.PreTest.hasCorrectItemInFolder("contact-9", myFolder, True)
-            If res.ReadyState <> ReadyState.EnuReadyState.ReadyToExecute Then
+            If res.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return res
             End If
 
             'Verifie la présence des catégories
             '1ere ctégorie
             res = My.Component.PreTest.hasStillCategory(My.Component.Resources.AuResources.GetStringValue("category_name_1"))
-            If res.ReadyState <> ReadyState.EnuReadyState.ReadyToExecute Then
+            If res.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return res
             End If
 
 
             res = My.Component.PreTest.FinalTasks()
-            If res.ReadyState <> ReadyState.EnuReadyState.ReadyToExecute Then
+            If res.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return res
             End If
@@ -297,7 +297,7 @@ Friend Class AU7x8308
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
                 ' A failed answer still returns ReadyToExecute. The outcome is carried by
                 ' result.Score and result.Message, not by the ready state.
-                Return New ReadyState(ReadyState.EnuReadyState.ReadyToExecute)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' The answer is read only from a contact tagged "contact-9" that is open in an
@@ -308,14 +308,14 @@ Friend Class AU7x8308
             If myItem Is Nothing Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
-                Return New ReadyState(ReadyState.EnuReadyState.ReadyToExecute)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             If (myItem.GetInspector IsNot Nothing) Then
                 If Not common.isInspectorOpened(myItem.GetInspector) Then
                     result.Score = 0
                     result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
-                    Return New ReadyState(ReadyState.EnuReadyState.ReadyToExecute)
+                    Return New ReadyState(ReadyState.EnuReadyState.Ok)
                 End If
             End If
 
@@ -325,7 +325,7 @@ Friend Class AU7x8308
             If myItem.Categories Is Nothing Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
-                Return New ReadyState(ReadyState.EnuReadyState.ReadyToExecute)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' Outlook stores several categories as one string joined by the culture's list
@@ -340,14 +340,14 @@ Friend Class AU7x8308
                 If Not categories.Contains(My.Component.Resources.AuResources.GetStringValue("category_name_1").ToLower) And Not categories.Contains(" " & My.Component.Resources.AuResources.GetStringValue("category_name_1").ToLower) Then
                     result.Score = 0
                     result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
-                    Return New ReadyState(ReadyState.EnuReadyState.ReadyToExecute)
+                    Return New ReadyState(ReadyState.EnuReadyState.Ok)
                 End If
             Else
                 ' A single category must equal category_name_1, ignoring case.
                 If myItem.Categories.ToLower <> My.Component.Resources.AuResources.GetStringValue("category_name_1").ToLower Then
                     result.Score = 0
                     result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
-                    Return New ReadyState(ReadyState.EnuReadyState.ReadyToExecute)
+                    Return New ReadyState(ReadyState.EnuReadyState.Ok)
                 End If
             End If
 
@@ -368,7 +368,7 @@ Friend Class AU7x8308
             Throw leEx
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "Test")
-        Return New ReadyState(ReadyState.EnuReadyState.ReadyToExecute)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
     End Function
 
     '''<summary>
@@ -383,11 +383,11 @@ Friend Class AU7x8308
         Try
             Dim res As ReadyState
             res = My.Component.TestComplete.CommonTasks()
-            If res.ReadyState <> ReadyState.EnuReadyState.ReadyToExecute Then
+            If res.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' If CommonTasks fails, registry values are still restored unless the result
                 ' is TestResultImpossible. User parameters, categories and views are left as
                 ' they are.
-                If res.ReadyState <> ReadyState.EnuReadyState.TestResultImpossible Then
+                If res.ReadyState <> ReadyState.EnuReadyState.Ok Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
 
                 End If
@@ -416,7 +416,7 @@ Friend Class AU7x8308
             My.Component.TestComplete.RestoreRegistryValues(userParameters)
 
             res = My.Component.TestComplete.FinalTasks(Me.Paths)
-            If res.ReadyState <> ReadyState.EnuReadyState.ReadyToExecute Then Return res
+            If res.ReadyState <> ReadyState.EnuReadyState.Ok Then Return res
         Catch ex As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw

@@ -73,17 +73,17 @@ Friend Class AU7x8401
 
             'Instancier les objets 
             myReadyState = My.Component.PreInit.initAU(Me.Resources)
-            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Continue Then
+            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return myReadyState
             End If
 
             myReadyState = My.Component.PreInit.IsValidApplication
-            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Continue Then
+            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return myReadyState
             End If
 
             myReadyState = My.Component.PreInit.IsDialogBoxClosed()
-            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Continue Then
+            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return myReadyState
             End If
 
@@ -92,12 +92,12 @@ Friend Class AU7x8401
 
             'Tasks Common, on lance la fermeture de outlook, etc..
             myReadyState = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Me.Paths)
-            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Continue Then
+            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return myReadyState
             End If
 
             myReadyState = My.Component.PreInit.isCorrectAccount
-            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Continue Then
+            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return myReadyState
             End If
 
@@ -109,7 +109,7 @@ Friend Class AU7x8401
 
             'Tasks Final
             myReadyState = My.Component.PreInit.FinalTasks()
-            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Continue Then
+            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Call TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return myReadyState
             End If
@@ -145,7 +145,7 @@ Friend Class AU7x8401
             Dim myReadyState As Client.Plugin.Base.AssignedUnit.ReadyState
             'Tasks Common
             myReadyState = My.Component.Init.CommonTasks()
-            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Continue Then
+            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Call TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return myReadyState
             End If
@@ -226,7 +226,7 @@ Friend Class AU7x8401
             Dim myReadyState As Client.Plugin.Base.AssignedUnit.ReadyState
             'Tasks Common
             myReadyState = My.Component.InitComplete.CommonTasks()
-            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Continue Then
+            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Call TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return myReadyState
             End If
@@ -236,7 +236,7 @@ Friend Class AU7x8401
 
             'Tasks Final
             myReadyState = My.Component.InitComplete.FinalTasks(False)
-            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Continue Then
+            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Call TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return myReadyState
             End If
@@ -267,32 +267,32 @@ Friend Class AU7x8401
 
             ' TASKS COMMON
             myReadyState = My.Component.PreTest.CommonTasks()
-            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Continue Then
+            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return myReadyState
             End If
 
             ' TASKS SPECIFIQUES
             myReadyState = My.Component.PreTest.hasExplorer()
-            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Continue Then
+            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return myReadyState
             End If
 
             My.Component.ApplicationManager.Activate(False)
 
             myReadyState = My.Component.PreTest.hasCorrectExplorer(My.Component.ApplicationManager.Application.ActiveExplorer(), OlItemType.olMailItem)
-            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Continue Then
+            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return myReadyState
             End If
 
             'On vérifie l'existence du dossier
             myReadyState = My.Component.PreTest.FolderExists(common.getFolderByName(My.Component.ApplicationManager.Application.GetNamespace("MAPI").GetDefaultFolder(OlDefaultFolders.olFolderInbox), Resources.GetStringValue("var_folder_name")))
-            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Continue Then
+            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return myReadyState
             End If
 
             ' TASKS FINALES
             myReadyState = My.Component.PreTest.FinalTasks()
-            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Continue Then
+            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Call TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
@@ -341,13 +341,13 @@ Friend Class AU7x8401
             If CType(jalralorManager.getObjectTaggedFromFolder("mail-3", folderTechnimart), MailItem) Is Nothing Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_SRF")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Continue)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             If mailDeleted IsNot Nothing Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_A")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Continue)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             result.Score = 100
@@ -366,7 +366,7 @@ Friend Class AU7x8401
             Throw asex
         End Try
         Call TraceHelp.FinTrace(Me.GetType.ToString, "Test")
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Continue)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As Client.Plugin.Base.AssignedUnit.ReadyState
@@ -378,8 +378,8 @@ Friend Class AU7x8401
             ' When CommonTasks stops the phase, the registry values are restored unless the
             ' state is Abort. RestoreParamUser and the mailbox cleanup are skipped on that
             ' path.
-            If readystate.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Continue Then
-                If readystate.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Abort Then
+            If readystate.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If readystate.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
 
@@ -420,7 +420,7 @@ Friend Class AU7x8401
             'Tasks Final
             readystate = My.Component.TestComplete.FinalTasks(Me.Paths)
 
-            If readystate.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Continue Then
+            If readystate.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return readystate
             End If
 

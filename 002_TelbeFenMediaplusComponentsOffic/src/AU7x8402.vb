@@ -73,13 +73,13 @@ Friend Class AU7x8402
         Try
             ' Initialisation de la ressource
             Dim myReadyState As ReadyState = My.Component.PreInit.initAU(Resources)
-            If (myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Return myReadyState
             End If
 
             ' Vérification de la bonne version de l'application
             myReadyState = My.Component.PreInit.IsValidApplication
-            If (myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Return myReadyState
             End If
 
@@ -87,7 +87,7 @@ Friend Class AU7x8402
             myReadyState = My.Component.PreInit.IsDialogBoxClosed
             ' The options dialog must be closed before registry values are saved below, so the
             ' saved values are taken before the candidate changes anything.
-            If (myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Return myReadyState
             End If
 
@@ -96,13 +96,13 @@ Friend Class AU7x8402
 
             ' Mise en commun des initialisations
             myReadyState = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Paths)
-            If (myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Return myReadyState
             End If
 
             ' Ouverture du compte Exchange
             myReadyState = My.Component.PreInit.isCorrectAccount
-            If (myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Return myReadyState
             End If
             ' Set only after the account check, because Test and HtmlQuery switch to the
@@ -117,7 +117,7 @@ Friend Class AU7x8402
 
             ' Fin de prebuild
             myReadyState = My.Component.PreInit.FinalTasks
-            If (myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return myReadyState
             End If
@@ -159,7 +159,7 @@ Friend Class AU7x8402
 
             ' Tâches mises en commun
             Dim myReadyState As ReadyState = My.Component.Init.CommonTasks()
-            If (myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
                 Return myReadyState
             End If
@@ -211,14 +211,14 @@ Friend Class AU7x8402
 
             ' Tâches mises en commun
             Dim myReadyState As ReadyState = My.Component.InitComplete.CommonTasks()
-            If (myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return myReadyState
             End If
 
             ' Fin du initComplete
             myReadyState = My.Component.InitComplete.FinalTasks(True)
-            If (myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return myReadyState
             End If
@@ -256,13 +256,13 @@ Friend Class AU7x8402
 
             ' Tâches mises en commun
             Dim myReadyState As ReadyState = My.Component.PreTest.CommonTasks()
-            If (myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Return myReadyState
             End If
 
             'vérifier si le explorer est ouvert
             myReadyState = My.Component.PreTest.hasExplorer
-            If (myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Return myReadyState
             End If
             ' Read again here so Test and HtmlQuery see the account type as it is just before the
@@ -274,7 +274,7 @@ Friend Class AU7x8402
 
             ' Fin de PreTest
             myReadyState = My.Component.PreTest.FinalTasks()
-            If (myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return myReadyState
             End If
@@ -319,10 +319,10 @@ Friend Class AU7x8402
         ' mean nothing without an open account.
         Try
             'verifier si un compte outlook est ouvert => sinon pas de test 
-            If (CType(pioResources, ResourceManager).DefaultStoreType = Tools.Common.enuAccountType.Default) Then
+            If (CType(pioResources, ResourceManager).DefaultStoreType = Tools.Common.enuAccountType.None) Then
                 result.Score = 0
                 result.Message = pioResources.GetStringValue("Html_Response_SRF_NotAccount")
-                Return New ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'récération du Hwnd de l'options
@@ -332,7 +332,7 @@ Friend Class AU7x8402
             If hwnd.ToInt32 = 0 Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
-                Return New ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'récupération du Hwnd de la class
@@ -342,7 +342,7 @@ Friend Class AU7x8402
             If hwndTab.ToInt32 = 0 Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
-                Return New ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'vérifier si la fenetre est activé
@@ -351,7 +351,7 @@ Friend Class AU7x8402
                 ' counts. Both the missing and the hidden case give the same message.
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
-                Return New ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'retour de bonne realisation
@@ -375,7 +375,7 @@ Friend Class AU7x8402
 
         TraceHelp.FinTrace(Me.GetType().ToString(), "Test")
         ' Reached only on success, since every failing check returns earlier.
-        Return New ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
 #End Region
@@ -394,10 +394,10 @@ Friend Class AU7x8402
 
             'Tâches mises en commun
             Dim myReadyState As ReadyState = My.Component.TestComplete.CommonTasks()
-            If (myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 ' On a non-Ready state other than Invalid, only registry values are restored and
                 ' user parameters stay as they are. On Invalid, nothing is restored.
-                If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Invalid Then
+                If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     My.Component.TestComplete.RestoreRegistryValues(savedUserParameters)
                 End If
                 Return myReadyState
@@ -413,7 +413,7 @@ Friend Class AU7x8402
             myReadyState = My.Component.TestComplete.FinalTasks(Paths)
             ' User parameters and then registry values have been restored by now, the reverse of
             ' the order PreInit saved them in.
-            If (myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Return myReadyState
             End If
 
@@ -464,7 +464,7 @@ Friend Class AU7x8402
         Public Overrides ReadOnly Property HtmlQuery() As String
             Get
                 'verifier si un compte outlook est ouvert => sinon pas de test 
-                If DefaultStoreType = Tools.Common.enuAccountType.Default Then
+                If DefaultStoreType = Tools.Common.enuAccountType.None Then
                     Return GetStringValue("Html_Query_NotAccount")
                 Else
                     Return GetStringValue("Html_Query")

@@ -17,7 +17,7 @@ Friend Class AU7x8403
 
     Private jalralorManager As New JalralorFolderManager
 
-    Private commonTools As New Common
+    Private commonTools As New Tools.Common
 
     Private mediaplusDialogBox As New DialogBox
 
@@ -59,27 +59,27 @@ Friend Class AU7x8403
             Dim State As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.PreInit.initAU(Resources)
             ' Each step that is not Ready stops PreInit there. Later steps, including the save
             ' of user parameters, do not run.
-            If State.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ready Then Return State
+            If State.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then Return State
 
             '2 - Test que l'application utilisé est correcte
             State = My.Component.PreInit.IsValidApplication()
-            If State.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ready Then Return State
+            If State.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then Return State
 
             '3 - Controle de la fermeture de la boite Dialog
             'Valide que la boîte de Dialog Mediaplus à été correctement refermé
             State = My.Component.PreInit.IsDialogBoxClosed()
-            If State.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ready Then Return State
+            If State.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then Return State
 
             '4 - Sauvegarde les différentes valeurs de la base de registre
             My.Component.PreInit.SaveRegistryValues(currentUserParameters)
 
             '5 - Nettoyage de la base de registre et des différents répertoires de travail
             State = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Paths)
-            If State.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ready Then Return State
+            If State.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then Return State
 
             '6 - Vérifie que le compte utilisé est un compte Exchange
             State = My.Component.PreInit.isCorrectAccount()
-            If State.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ready Then Return State
+            If State.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then Return State
 
             '7 - Initialise la variable resource avec les informations relatives au compte
             CType(pioResources, ResourceManager).DefaultStoreType = commonTools.getCurrentAccountType()
@@ -93,7 +93,7 @@ Friend Class AU7x8403
 
             '10 - Réinitialise l'application outlook
             State = My.Component.PreInit.FinalTasks()
-            If State.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If State.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return State
             End If
@@ -129,7 +129,7 @@ Friend Class AU7x8403
         Try
             ' Instructions à exécuter
             Dim State As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.Init.CommonTasks()
-            If State.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If State.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return State
             End If
@@ -172,7 +172,7 @@ Friend Class AU7x8403
         Try
 
             Dim State As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.InitComplete.CommonTasks()
-            If State.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If State.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return State
             End If
@@ -182,7 +182,7 @@ Friend Class AU7x8403
 
             'La réaction doit se terminer par le lancement du InitComplete.FinalTasks()(Indispensable)
             State = My.Component.InitComplete.FinalTasks(True)
-            If State.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If State.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return State
             End If
@@ -218,11 +218,11 @@ Friend Class AU7x8403
         Try
             ' Instructions à exécuter
             Dim State As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks()
-            If State.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ready Then Return State
+            If State.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then Return State
 
             'Vérifie que la fenêtre de messagerie est ouverte
             State = My.Component.PreTest.hasExplorer()
-            If State.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ready Then Return State
+            If State.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then Return State
 
             'Initialise la variable resource avec les informations relatives au compte
             CType(pioResources, ResourceManager).DefaultStoreType = commonTools.getCurrentAccountType()
@@ -232,7 +232,7 @@ Friend Class AU7x8403
             My.Component.ApplicationManager.Activate(False)
 
             State = My.Component.PreTest.FinalTasks()
-            If State.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If State.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return State
             End If
@@ -271,10 +271,10 @@ Friend Class AU7x8403
         Try
 
             'On vérifie si on est en mode Online exchange sinon on sort avec un code 0
-            If (CType(pioResources, ResourceManager).DefaultStoreType <> Common.enuAccountType.Exchange) Or (CType(pioResources, ResourceManager).ConnectionType = Common.enuConnectionType.OffLine) Then
+            If (CType(pioResources, ResourceManager).DefaultStoreType <> Tools.Common.enuAccountType.Exchange) Or (CType(pioResources, ResourceManager).ConnectionType = Tools.Common.enuConnectionType.OffLine) Then
                 result.Score = 0
                 result.Message = pioResources.GetStringValue("Html_Response_SRF_NotExchangeOnline")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok)
             End If
 
             'Récupère la liste des sharingItem ouvert depuis le lancement de l'action
@@ -284,7 +284,7 @@ Friend Class AU7x8403
             If listNewOpenedShareItem.Count = 0 Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok)
             End If
 
             '-----------------------------------------------------------------------------------------
@@ -315,7 +315,7 @@ Friend Class AU7x8403
 
         TraceHelp.FinTrace(Me.GetType.ToString, "Test")
 
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ready)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok)
 
     End Function
 
@@ -331,9 +331,9 @@ Friend Class AU7x8403
             Dim State As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks()
             ' On any state other than Ready, the method returns without closing or deleting
             ' the new invitations. Registry values are restored unless the state is Exit.
-            If State.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If State.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
 
-                If State.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.[Exit] Then
+                If State.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                     'Restore la valeur de la TraceMode dans la BDR
                     My.Component.TestComplete.RestoreRegistryValues(currentUserParameters)
                 End If
@@ -366,7 +366,7 @@ Friend Class AU7x8403
             End If
 
             State = My.Component.TestComplete.FinalTasks(Paths)
-            If State.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ready Then Return State
+            If State.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then Return State
 
         Catch ex As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
@@ -528,7 +528,7 @@ Friend Class AU7x8403
         ''' </summary>
         Public Overrides ReadOnly Property HtmlQuery() As String
             Get
-                If (DefaultStoreType <> Common.enuAccountType.Exchange) Or (ConnectionType = Common.enuConnectionType.OffLine) Then
+                If (DefaultStoreType <> Tools.Common.enuAccountType.Exchange) Or (ConnectionType = Tools.Common.enuConnectionType.OffLine) Then
                     Return GetStringValue("Html_Query_NotExchangeOnline")
                 End If
 
@@ -539,22 +539,22 @@ Friend Class AU7x8403
         ''' <summary>
         ''' The default is Exchange and OnLine until PreInit or PreTest overwrite it.
         ''' </summary>
-        Private stateAccount As Common.enuAccountType = Common.enuAccountType.Exchange
-        Public Property DefaultStoreType() As Common.enuAccountType
+        Private stateAccount As Tools.Common.enuAccountType = Tools.Common.enuAccountType.Exchange
+        Public Property DefaultStoreType() As Tools.Common.enuAccountType
             Get
                 Return stateAccount
             End Get
-            Set(ByVal value As Common.enuAccountType)
+            Set(ByVal value As Tools.Common.enuAccountType)
                 stateAccount = value
             End Set
         End Property
 
-        Private stateConnection As Common.enuConnectionType = Common.enuConnectionType.OnLine
-        Public Property ConnectionType() As Common.enuConnectionType
+        Private stateConnection As Tools.Common.enuConnectionType = Tools.Common.enuConnectionType.OnLine
+        Public Property ConnectionType() As Tools.Common.enuConnectionType
             Get
                 Return stateConnection
             End Get
-            Set(ByVal value As Common.enuConnectionType)
+            Set(ByVal value As Tools.Common.enuConnectionType)
                 stateConnection = value
             End Set
         End Property

@@ -20,33 +20,33 @@ Partial Friend Class AU7x8405
 
             Dim result As jalralorIBase.AssignedUnit.ReadyState
 
-            result = jalralorComPRO.Component.PreInit.initAU(Me.Resources)
-            If result.ReadyState <> jalralorIBase.AssignedUnit.ReadyState.enuReadyState.Ready Then
+            result = jalralorComPRO.AssignedUnits.My.Component.PreInit.initAU(Me.Resources)
+            If result.ReadyState <> jalralorIBase.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Return result
             End If
 
-            result = jalralorComPRO.Component.PreInit.IsValidApplication
-            If result.ReadyState <> jalralorIBase.AssignedUnit.ReadyState.enuReadyState.Ready Then
+            result = jalralorComPRO.AssignedUnits.My.Component.PreInit.IsValidApplication
+            If result.ReadyState <> jalralorIBase.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Return result
 
             End If
 
-            result = jalralorComPRO.Component.PreInit.IsDialogBoxClosed()
-            If result.ReadyState <> jalralorIBase.AssignedUnit.ReadyState.enuReadyState.Ready Then
+            result = jalralorComPRO.AssignedUnits.My.Component.PreInit.IsDialogBoxClosed()
+            If result.ReadyState <> jalralorIBase.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Return result
             End If
 
             ' Registry values are saved here, before any later step that can return early.
             ' TestComplete restores them, including on most failure paths.
-            jalralorComPRO.Component.PreInit.SaveRegistryValues(userParameters)
+            jalralorComPRO.AssignedUnits.My.Component.PreInit.SaveRegistryValues(userParameters)
 
-            result = jalralorComPRO.Component.PreInit.CommonTasks(jalralorComPRO.Component.Resources.AuResources.ApplicationProcessName, Me.Paths)
-            If result.ReadyState <> jalralorIBase.AssignedUnit.ReadyState.enuReadyState.Ready Then
+            result = jalralorComPRO.AssignedUnits.My.Component.PreInit.CommonTasks(jalralorComPRO.AssignedUnits.My.Component.Resources.AuResources.ApplicationProcessName, Me.Paths)
+            If result.ReadyState <> jalralorIBase.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Return result
             End If
 
-            result = jalralorComPRO.Component.PreInit.isCorrectAccount()
-            If result.ReadyState <> jalralorIBase.AssignedUnit.ReadyState.enuReadyState.Ready Then
+            result = jalralorComPRO.AssignedUnits.My.Component.PreInit.isCorrectAccount()
+            If result.ReadyState <> jalralorIBase.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Return result
             End If
 
@@ -56,13 +56,13 @@ Partial Friend Class AU7x8405
 
             ' User parameters are saved before the explorer below is changed. TestComplete
             ' restores them on its normal path.
-            jalralorComPRO.Component.PreInit.SaveParamUser(userParameters)
+            jalralorComPRO.AssignedUnits.My.Component.PreInit.SaveParamUser(userParameters)
 
             Me.common.displayExplorer(OutlookInterop.OlDefaultFolders.olFolderInbox, OutlookInterop.OlWindowState.olMaximized)
 
 
-            result = jalralorComPRO.Component.PreInit.FinalTasks()
-            If result.ReadyState <> jalralorIBase.AssignedUnit.ReadyState.enuReadyState.Ready Then
+            result = jalralorComPRO.AssignedUnits.My.Component.PreInit.FinalTasks()
+            If result.ReadyState <> jalralorIBase.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 jalralorTrace.FinTrace(Me.GetType.ToString, "PreInit")
                 Return result
             End If
@@ -99,8 +99,8 @@ Partial Friend Class AU7x8405
         Try
             Dim result As jalralorIBase.AssignedUnit.ReadyState
 
-            result = jalralorComPRO.Component.Init.CommonTasks()
-            If result.ReadyState <> jalralorIBase.AssignedUnit.ReadyState.enuReadyState.Ready Then
+            result = jalralorComPRO.AssignedUnits.My.Component.Init.CommonTasks()
+            If result.ReadyState <> jalralorIBase.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 jalralorTrace.FinTrace(Me.GetType.ToString, "Init")
                 Return result
             End If
@@ -111,7 +111,7 @@ Partial Friend Class AU7x8405
             folders.SourceFolder = Me.Paths.SourceFilePath
             folders.DestinationFolder = Me.Paths.Workingfolder
 
-            fileInfos = New jalralorIBase.Component.FileInfos(jalralorComPRO.Component.Resources.AuResources.GetStringValue("File_SourceName_1"), jalralorComPRO.Component.Resources.AuResources.GetStringValue("File_DestinationName_1"))
+            fileInfos = New jalralorIBase.Component.FileInfos(jalralorComPRO.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("File_SourceName_1"), jalralorComPRO.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("File_DestinationName_1"))
             folders.FileInfosList.Add(fileInfos)
 
             jalralorIBase.Component.FileSystem.FileCopy(folders, False)
@@ -123,7 +123,7 @@ Partial Friend Class AU7x8405
 
             Me.common.displayFolder(olFolder)
 
-            jalralorComPRO.Component.Init.FinalTasks()
+            jalralorComPRO.AssignedUnits.My.Component.Init.FinalTasks()
 
         Catch ex As jalralorBase.WindowsApplicationException
             jalralorTrace.FinTrace(Me.GetType.ToString, "Init")
@@ -151,8 +151,8 @@ Partial Friend Class AU7x8405
 
         Try
             Dim result As jalralorIBase.AssignedUnit.ReadyState
-            result = jalralorComPRO.Component.InitComplete.CommonTasks()
-            If result.ReadyState <> jalralorIBase.AssignedUnit.ReadyState.enuReadyState.Ready Then
+            result = jalralorComPRO.AssignedUnits.My.Component.InitComplete.CommonTasks()
+            If result.ReadyState <> jalralorIBase.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 jalralorTrace.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return result
 
@@ -168,7 +168,7 @@ Partial Friend Class AU7x8405
             ' remembered afterwards.
             olMailItemReply = Me.jalralorManager.getObjectTaggedFromFolder("mail-11", olMAPIFolder)
 
-            olMailItemMove = olMailItemReply.Move(jalralorComPRO.Component.ApplicationManager.Application.GetNamespace("MAPI").GetDefaultFolder(OutlookInterop.OlDefaultFolders.olFolderSentMail))
+            olMailItemMove = olMailItemReply.Move(jalralorComPRO.AssignedUnits.My.Component.ApplicationManager.Application.GetNamespace("MAPI").GetDefaultFolder(OutlookInterop.OlDefaultFolders.olFolderSentMail))
 
             ' TestComplete finds the practice message by this EntryID, so it can be deleted
             ' even after its windows are closed.
@@ -188,9 +188,9 @@ Partial Friend Class AU7x8405
             'Vide le dossier de travail
             Me.common.emptyTheFolder(Me.Paths.Workingfolder)
 
-            result = jalralorComPRO.Component.InitComplete.FinalTasks(True)
+            result = jalralorComPRO.AssignedUnits.My.Component.InitComplete.FinalTasks(True)
 
-            If result.ReadyState <> jalralorIBase.AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If result.ReadyState <> jalralorIBase.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 jalralorTrace.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return result
             End If
@@ -219,19 +219,19 @@ Partial Friend Class AU7x8405
 
         Try
             Dim result As jalralorIBase.AssignedUnit.ReadyState
-            result = jalralorComPRO.Component.PreTest.CommonTasks
-            If result.ReadyState <> jalralorIBase.AssignedUnit.ReadyState.enuReadyState.Ready Then
+            result = jalralorComPRO.AssignedUnits.My.Component.PreTest.CommonTasks
+            If result.ReadyState <> jalralorIBase.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Return result
             End If
 
-            result = jalralorComPRO.Component.PreTest.hasExplorer
-            If result.ReadyState <> jalralorIBase.AssignedUnit.ReadyState.enuReadyState.Ready Then
+            result = jalralorComPRO.AssignedUnits.My.Component.PreTest.hasExplorer
+            If result.ReadyState <> jalralorIBase.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Return result
             End If
 
             ' Fails unless an inspector showing the mail item tagged "mail-11" is open.
-            result = jalralorComPRO.Component.PreTest.isObjectOpened(Me.common.getObjectTaggedFromInspector("mail-11", OutlookInterop.OlItemType.olMailItem))
-            If result.ReadyState <> jalralorIBase.AssignedUnit.ReadyState.enuReadyState.Ready Then
+            result = jalralorComPRO.AssignedUnits.My.Component.PreTest.isObjectOpened(Me.common.getObjectTaggedFromInspector("mail-11", OutlookInterop.OlItemType.olMailItem))
+            If result.ReadyState <> jalralorIBase.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Return result
             End If
 
@@ -239,11 +239,11 @@ Partial Friend Class AU7x8405
             ' this phase.
             CType(Me.pioResources, AU7x8405.ResourceManager).DefaultStoreType = Me.common.getCurrentAccountType()
 
-            jalralorComPRO.Component.ApplicationManager.Activate(False)
+            jalralorComPRO.AssignedUnits.My.Component.ApplicationManager.Activate(False)
 
 
-            result = jalralorComPRO.Component.PreTest.FinalTasks()
-            If result.ReadyState <> jalralorIBase.AssignedUnit.ReadyState.enuReadyState.Ready Then
+            result = jalralorComPRO.AssignedUnits.My.Component.PreTest.FinalTasks()
+            If result.ReadyState <> jalralorIBase.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 jalralorTrace.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
@@ -286,7 +286,7 @@ Partial Friend Class AU7x8405
             If CType(Me.pioResources, AU7x8405.ResourceManager).DefaultStoreType = TelbeFen.Mediaplus.Components.Office.V2016.Outlook.AssignedUnits.Tools.Common.enuAccountType.None Then
                 result.Score = 0
                 result.Message = Me.pioResources.GetStringValue("Html_Response_SRF_NotAccount")
-                Return New jalralorIBase.AssignedUnit.ReadyState(jalralorIBase.AssignedUnit.ReadyState.enuReadyState.Ready)
+                Return New jalralorIBase.AssignedUnit.ReadyState(jalralorIBase.AssignedUnit.ReadyState.enuReadyState.Ok)
 
             End If
 
@@ -296,22 +296,22 @@ Partial Friend Class AU7x8405
             list = getListHwndMail()
             If list.Count = 0 Then
                 result.Score = 0
-                result.Message = jalralorComPRO.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
-                Return New jalralorIBase.AssignedUnit.ReadyState(jalralorIBase.AssignedUnit.ReadyState.enuReadyState.Ready)
+                result.Message = jalralorComPRO.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
+                Return New jalralorIBase.AssignedUnit.ReadyState(jalralorIBase.AssignedUnit.ReadyState.enuReadyState.Ok)
             End If
 
             Dim modifiedOlMailItem As OutlookInterop.MailItem = getMailModified(list)
             If modifiedOlMailItem Is Nothing Then
                 result.Score = 0
-                result.Message = jalralorComPRO.Component.Resources.AuResources.GetStringValue("Html_Response_A")
-                Return New jalralorIBase.AssignedUnit.ReadyState(jalralorIBase.AssignedUnit.ReadyState.enuReadyState.Ready)
+                result.Message = jalralorComPRO.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
+                Return New jalralorIBase.AssignedUnit.ReadyState(jalralorIBase.AssignedUnit.ReadyState.enuReadyState.Ok)
             End If
 
             ' The edited message's window is brought to the front.
             modifiedOlMailItem.GetInspector.Activate()
 
             result.Score = 100
-            result.Message = jalralorComPRO.Component.Resources.AuResources.HtmlWellDone
+            result.Message = jalralorComPRO.AssignedUnits.My.Component.Resources.AuResources.HtmlWellDone
 
         Catch ex As jalralorBase.WindowsApplicationException
             jalralorTrace.FinTrace(Me.GetType.ToString, "Test")
@@ -327,7 +327,7 @@ Partial Friend Class AU7x8405
         End Try
         jalralorTrace.FinTrace(Me.GetType.ToString, "Test")
 
-        Return New jalralorIBase.AssignedUnit.ReadyState(jalralorIBase.AssignedUnit.ReadyState.enuReadyState.Ready)
+        Return New jalralorIBase.AssignedUnit.ReadyState(jalralorIBase.AssignedUnit.ReadyState.enuReadyState.Ok)
 
     End Function
 
@@ -342,15 +342,15 @@ Partial Friend Class AU7x8405
         Try
 
             Dim result As jalralorIBase.AssignedUnit.ReadyState
-            result = jalralorComPRO.Component.TestComplete.CommonTasks()
+            result = jalralorComPRO.AssignedUnits.My.Component.TestComplete.CommonTasks()
 
-            If result.ReadyState <> jalralorIBase.AssignedUnit.ReadyState.enuReadyState.Ready Then
+            If result.ReadyState <> jalralorIBase.AssignedUnit.ReadyState.enuReadyState.Ok Then
 
                 ' When CommonTasks is not Ready, registry values are still restored unless the
                 ' state is Fatal. The practice message and user parameters are left as they
                 ' are in that case.
-                If result.ReadyState <> jalralorIBase.AssignedUnit.ReadyState.enuReadyState.Fatal Then
-                    jalralorComPRO.Component.TestComplete.RestoreRegistryValues(userParameters)
+                If result.ReadyState <> jalralorIBase.AssignedUnit.ReadyState.enuReadyState.Ko Then
+                    jalralorComPRO.AssignedUnits.My.Component.TestComplete.RestoreRegistryValues(userParameters)
 
                 End If
                 Return result
@@ -371,18 +371,18 @@ Partial Friend Class AU7x8405
 
             ' The item is fetched by the EntryID saved in InitComplete rather than from a
             ' window, since its windows were just closed.
-            olMailItem = jalralorComPRO.Component.ApplicationManager.Application.GetNamespace("MAPI").GetItemFromID(Me.entryId)
+            olMailItem = jalralorComPRO.AssignedUnits.My.Component.ApplicationManager.Application.GetNamespace("MAPI").GetItemFromID(Me.entryId)
             ' Deletion is skipped when the lookup returns Nothing.
             If olMailItem IsNot Nothing Then
                 Me.jalralorManager.deleteCompleteItem(olMailItem, "JALRALORMail405")
 
             End If
             ' The user's settings are restored only after the practice message is deleted.
-            jalralorComPRO.Component.TestComplete.RestoreParamUser(userParameters)
-            jalralorComPRO.Component.TestComplete.RestoreRegistryValues(userParameters)
+            jalralorComPRO.AssignedUnits.My.Component.TestComplete.RestoreParamUser(userParameters)
+            jalralorComPRO.AssignedUnits.My.Component.TestComplete.RestoreRegistryValues(userParameters)
 
-            result = jalralorComPRO.Component.TestComplete.FinalTasks(Paths)
-            If result.ReadyState <> jalralorIBase.AssignedUnit.ReadyState.enuReadyState.Ready Then
+            result = jalralorComPRO.AssignedUnits.My.Component.TestComplete.FinalTasks(Paths)
+            If result.ReadyState <> jalralorIBase.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Return result
             End If
 
@@ -417,10 +417,10 @@ Partial Friend Class AU7x8405
         jalralorTrace.DebutTrace(Me.GetType.ToString, "getListHwndInspectors")
 
         Try
-            For Each olInspector As OutlookInterop.Inspector In jalralorComPRO.Component.ApplicationManager.Application.Inspectors
+            For Each olInspector As OutlookInterop.Inspector In jalralorComPRO.AssignedUnits.My.Component.ApplicationManager.Application.Inspectors
                 ' A new mail item is created on every pass only so its class property can be
                 ' compared with the inspector's item.
-                olNewMailItem = jalralorComPRO.Component.ApplicationManager.Application.CreateItem(OutlookInterop.OlItemType.olMailItem)
+                olNewMailItem = jalralorComPRO.AssignedUnits.My.Component.ApplicationManager.Application.CreateItem(OutlookInterop.OlItemType.olMailItem)
                 If Me.common.getClassProperty(olInspector.CurrentItem).Contains(Me.common.getClassProperty(olNewMailItem)) AndAlso Me.jalralorManager.isInspectorTagged(olInspector, "mail-11") Then
                     ' Activate must come before getForegroundHwnd, because the handle recorded
                     ' is whatever window is in the foreground at that moment.
@@ -506,7 +506,7 @@ Partial Friend Class AU7x8405
                                 ' The button is matched by its caption from the var_FromName
                                 ' resource as well as its class, so that text must equal the
                                 ' button text Outlook shows.
-                                hwndButton = Me.dialogBox.findHwndWindowEx(hwndDialog, jalralorComPRO.Component.Resources.AuResources.GetStringValue("var_FromName"), "Button")
+                                hwndButton = Me.dialogBox.findHwndWindowEx(hwndDialog, jalralorComPRO.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("var_FromName"), "Button")
                                 If hwndButton.ToInt32 <> 0 Then
                                     Exit For
                                 End If

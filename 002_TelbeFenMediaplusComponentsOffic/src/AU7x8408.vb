@@ -10,7 +10,7 @@ Imports TelbeFen.Mediaplus.Client.Plugin.Interfaces
 #Disable Warning BC42105 ' Function doesn't return a value on all code paths
 #Disable Warning BC42353
 Friend Class AU7x8408
-    Inherits TelbeFen.Mediaplus.Components.Office.V2016.Outlook.Component.AssignedUnitModel
+    Inherits TelbeFen.Mediaplus.Components.Office.V2016.Outlook.AssignedUnits.AssignedUnitModel
 
 #Region "Enumerations Declarations"
     ''' <summary>
@@ -77,17 +77,17 @@ Friend Class AU7x8408
         Try
             'On test l'état de l'unité précédente
             Dim result As ReadyState = My.Component.PreInit.initAU(Me.Resources)
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return result
             End If
             'S'assurer que l'application est bien celle attendu
             result = My.Component.PreInit.IsValidApplication
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return result
             End If
             'on test si une boîte de dialog est ouverte
             result = My.Component.PreInit.IsDialogBoxClosed()
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return result
             End If
 
@@ -96,12 +96,12 @@ Friend Class AU7x8408
 
             'Execute les taches commune
             result = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Me.Paths)
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return result
             End If
 
             result = My.Component.PreInit.isCorrectAccount()
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return result
             End If
             'Enregistrement des valeurs de l'utilisateur dans un tableau
@@ -111,7 +111,7 @@ Friend Class AU7x8408
 
             'Taches finales
             result = My.Component.PreInit.FinalTasks()
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return result
             End If
@@ -133,7 +133,7 @@ Friend Class AU7x8408
         Tools.TraceHelp.DebutTrace(Me.GetType().ToString, "Init")
         Try
             Dim result As ReadyState = My.Component.Init.CommonTasks()
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString, "Init")
                 Return result
             End If
@@ -172,7 +172,7 @@ Friend Class AU7x8408
         Tools.TraceHelp.DebutTrace(Me.GetType().ToString, "InitComplete")
         Try
             Dim result As ReadyState = My.Component.InitComplete.CommonTasks()
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString, "InitComplete")
                 Return result
             End If
@@ -185,7 +185,7 @@ Friend Class AU7x8408
             ' starts. A mail is visited once per .ics attachment it holds.
             attachmentCalendarInMailOpened().ForEach(AddressOf saveAndCloseWindow)
             result = My.Component.InitComplete.FinalTasks(True)
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString, "InitComplete")
                 Return result
             End If
@@ -209,18 +209,18 @@ Friend Class AU7x8408
         Tools.TraceHelp.DebutTrace(Me.GetType().ToString, "PreTest")
         Try
             Dim result As ReadyState = My.Component.PreTest.CommonTasks()
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return result
             End If
 
             result = My.Component.PreTest.hasExplorer()
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return result
             End If
 
             My.Component.ApplicationManager.Activate(False)
             result = My.Component.PreTest.FinalTasks()
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return result
             End If
@@ -253,7 +253,7 @@ Friend Class AU7x8408
             If attachments.Count = 0 Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' Only the first .ics attachment is graded. Order follows the open inspectors,
@@ -294,7 +294,7 @@ Friend Class AU7x8408
             If start = String.Empty Or [end] = String.Empty Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             Dim startDateTime As Date
@@ -315,7 +315,7 @@ Friend Class AU7x8408
                 Or endDateTime.Year <> Now.AddDays(8).Year Or endDateTime.Month <> Now.AddDays(8).Month Or endDateTime.Day <> Now.AddDays(8).Day) Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
             ' Full score is given only when both dates fall on one of the two accepted day
             ' pairs.
@@ -333,17 +333,17 @@ Friend Class AU7x8408
         End Try
 
         Tools.TraceHelp.FinTrace(Me.GetType().ToString, "Test")
-        Return New ReadyState(ReadyState.EnuReadyState.Ready)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As ReadyState
         Tools.TraceHelp.DebutTrace(Me.GetType().ToString, "TestComplete")
         Try
             Dim result As ReadyState = My.Component.TestComplete.CommonTasks()
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' Registry values are restored on any non-Ready result except Help. On this
                 ' path the user parameters and the calendar view are left as they are.
-                If result.ReadyState <> ReadyState.EnuReadyState.Help Then
+                If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
                 Return result
@@ -358,7 +358,7 @@ Friend Class AU7x8408
             ' have run on this instance first.
             My.Component.TestComplete.RestoreRegistryValues(userParameters)
             result = My.Component.TestComplete.FinalTasks(Me.Paths)
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return result
             End If
 

@@ -116,7 +116,7 @@ Friend Class AU7x8410
             ' A non-ready state is returned before any folder is created or any message is
             ' opened.
             Dim result As ReadyState = My.Component.Init.CommonTasks()
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Init")
 
                 Return result
@@ -267,18 +267,18 @@ Friend Class AU7x8410
             ' Each check returns its own state at the first failure. Later checks and saves
             ' never run in that case.
             result = My.Component.PreInit.initAU(Resources)
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return result
             End If
 
             result = My.Component.PreInit.IsValidApplication()
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return result
             End If
 
             'On teste si l'utilisateur a une boite de dialogue ouverte, que l'utilisateur a fermé
             result = My.Component.PreInit.IsDialogBoxClosed()
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return result
             End If
 
@@ -288,12 +288,12 @@ Friend Class AU7x8410
             My.Component.PreInit.SaveRegistryValues(userParameters)
 
             result = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Paths)
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return result
             End If
 
             result = My.Component.PreInit.isCorrectAccount()
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return result
             End If
 
@@ -304,7 +304,7 @@ Friend Class AU7x8410
             common.displayExplorer(OlDefaultFolders.olFolderInbox, OlWindowState.olMaximized)
 
             result = My.Component.PreInit.FinalTasks()
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return result
             End If
@@ -339,7 +339,7 @@ Friend Class AU7x8410
             ' The learner's views are captured before applyFolderView and disableConversations
             ' alter the current view. TestComplete can then write them back.
             Dim result = My.Component.InitComplete.CommonTasks()
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return result
             End If
@@ -359,7 +359,7 @@ Friend Class AU7x8410
             disableConversations()
 
             result = My.Component.InitComplete.FinalTasks(True)
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return result
             End If
@@ -397,14 +397,14 @@ Friend Class AU7x8410
             'On teste si la scritpvaild4.vbs ne s'est pas arrété avant la fin
 
             Dim result = My.Component.PreTest.CommonTasks()
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return result
             End If
 
             'On teste si l'explorer a bien été lancé
 
             result = My.Component.PreTest.hasExplorer()
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return result
             End If
 
@@ -413,7 +413,7 @@ Friend Class AU7x8410
 
             'On teste si l'explorer actif est sur le dossier courrier entrant ( de la boite de l'apprenant )
             result = My.Component.PreTest.hasCorrectExplorer(My.Component.ApplicationManager.Application.ActiveExplorer(), OlItemType.olMailItem)
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return result
             End If
 
@@ -421,26 +421,26 @@ Friend Class AU7x8410
 
             'On teste si le dossier sur lequel est positionné l'explorer actif existe
             result = My.Component.PreTest.FolderExists(enifolder)
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return result
             End If
 
             'On test si le dossier sur lequel est positionné l'explorer actif est celui que l'on cherche ( le dossier de l'exercice )
             result = My.Component.PreTest.isFolderActive(enifolder)
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return result
             End If
 
             'On teste si la vue est celle souhaitée par l'exercice
             result = My.Component.PreTest.isCurrentViewActive("JALRALOR", OlViewType.olTableView, enifolder)
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return result
             End If
 
             ' The four sample messages are checked by the EntryIDs recorded when they were
             ' moved.
             result = My.Component.PreTest.is410Correctelements(idMail1, idMail2, idMailSent1, idMailSent2, enifolder)
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return result
             End If
 
@@ -450,7 +450,7 @@ Friend Class AU7x8410
             CType(pioResources, ResourceManager).isConversationsEnabled = My.Component.ApplicationManager.Application.ActiveExplorer.CommandBars.GetEnabledMso("ShowInConversations")
 
             result = My.Component.PreTest.FinalTasks()
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
@@ -489,19 +489,19 @@ Friend Class AU7x8410
             If Not CType(pioResources, ResourceManager).isConversationsEnabled Then
                 result.Score = 0
                 result.Message = pioResources.GetStringValue("Html_Response_SRF_ConversationsNotEnabled")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             If Not My.Component.ApplicationManager.Application.ActiveExplorer.CommandBars.GetPressedMso("ShowInConversations") Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             If Not My.Component.ApplicationManager.Application.ActiveExplorer.CommandBars.GetPressedMso("AlwaysExpandConversations") Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             result.Score = 100
@@ -523,7 +523,7 @@ Friend Class AU7x8410
 
         TraceHelp.FinTrace(Me.GetType.ToString, "Test")
 
-        Return New ReadyState(ReadyState.EnuReadyState.Ready)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As ReadyState
@@ -532,10 +532,10 @@ Friend Class AU7x8410
 
         Try
             Dim result = My.Component.TestComplete.CommonTasks()
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' In this path, the sample messages, the JALRALOR view and the saved views are
                 ' left as they are. Only registry values are restored, and not for Ignore.
-                If result.ReadyState <> ReadyState.EnuReadyState.Ignore Then
+                If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
                 Return result
@@ -559,7 +559,7 @@ Friend Class AU7x8410
             My.Component.TestComplete.RestoreRegistryValues(userParameters)
 
             result = My.Component.TestComplete.FinalTasks(Paths)
-            If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return result
             End If
 

@@ -22,7 +22,7 @@ Friend Class AU7x8411
     Inherits AssignedUnitModel
     Dim myUserParameters As New UserParameters
     Dim jalralorManager As New JalralorFolderManager
-    Dim myCommon As New Common
+    Dim myCommon As New Tools.Common
     Dim myDialogBox As New DialogBox
 
     Public Overrides ReadOnly Property Guid() As System.Guid
@@ -54,19 +54,19 @@ Friend Class AU7x8411
         Try
             myReadyState = My.Component.PreInit.initAU(Resources)
 
-            If myReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return myReadyState
             End If
 
             myReadyState = My.Component.PreInit.IsValidApplication
 
-            If myReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return myReadyState
             End If
 
             myReadyState = My.Component.PreInit.IsDialogBoxClosed
 
-            If myReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return myReadyState
             End If
 
@@ -76,13 +76,13 @@ Friend Class AU7x8411
 
             myReadyState = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Paths)
 
-            If myReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return myReadyState
             End If
 
             myReadyState = My.Component.PreInit.isCorrectAccount
 
-            If myReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return myReadyState
             End If
 
@@ -93,7 +93,7 @@ Friend Class AU7x8411
 
             myReadyState = My.Component.PreInit.FinalTasks
 
-            If myReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return myReadyState
@@ -126,7 +126,7 @@ Friend Class AU7x8411
 
             myReadyState = My.Component.Init.CommonTasks()
 
-            If myReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return myReadyState
             End If
@@ -191,7 +191,7 @@ Friend Class AU7x8411
 
             myReadyState = My.Component.InitComplete.CommonTasks()
 
-            If myReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return myReadyState
             End If
@@ -206,7 +206,7 @@ Friend Class AU7x8411
             updateCurrentView()
             myReadyState = My.Component.InitComplete.FinalTasks(True)
 
-            If myReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return myReadyState
             End If
@@ -236,13 +236,13 @@ Friend Class AU7x8411
         Try
             myReadyState = My.Component.PreTest.CommonTasks
 
-            If myReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return myReadyState
             End If
 
             myReadyState = My.Component.PreTest.hasExplorer
 
-            If myReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return myReadyState
             End If
 
@@ -250,7 +250,7 @@ Friend Class AU7x8411
             My.Component.ApplicationManager.Activate(False)
 
             myReadyState = My.Component.PreTest.hasCorrectExplorer(My.Component.ApplicationManager.Application.ActiveExplorer, OlItemType.olContactItem)
-            If myReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return myReadyState
             End If
 
@@ -258,25 +258,25 @@ Friend Class AU7x8411
 
             myReadyState = My.Component.PreTest.FolderExists(newFolder)
 
-            If myReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return myReadyState
             End If
 
             myReadyState = My.Component.PreTest.isFolderActive(newFolder)
 
-            If myReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return myReadyState
             End If
 
             myReadyState = My.Component.PreTest.isJalralorFolderNumberItemsCorrect(newFolder)
 
-            If myReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return myReadyState
             End If
 
             myReadyState = My.Component.PreTest.isCurrentViewActive("JALRALOR", OlViewType.olTableView, newFolder)
 
-            If myReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return myReadyState
             End If
 
@@ -285,7 +285,7 @@ Friend Class AU7x8411
             For i As Integer = 1 To 3
                 myReadyState = My.Component.PreTest.hasStillCategory(My.Component.Resources.AuResources.GetStringValue("category_name_" & i.ToString))
 
-                If myReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                If myReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     Return myReadyState
                 End If
             Next
@@ -308,7 +308,7 @@ Friend Class AU7x8411
 
             myReadyState = My.Component.PreTest.FinalTasks()
 
-            If myReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
@@ -354,7 +354,7 @@ Friend Class AU7x8411
                 ' Message only.
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' var_countColumn is read as a number; if it is "5", a view with 4 columns scores
@@ -363,7 +363,7 @@ Friend Class AU7x8411
             If xmlDoc.DocumentElement.SelectNodes("column").Count < CDbl(My.Component.Resources.AuResources.GetStringValue("var_countColumn")) Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             result.Score = 100
@@ -381,7 +381,7 @@ Friend Class AU7x8411
             Throw myWindowsApplicationException
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "Test")
-        Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As Base.AssignedUnit.ReadyState
@@ -390,10 +390,10 @@ Friend Class AU7x8411
         Try
             myReadyState = My.Component.TestComplete.CommonTasks
 
-            If myReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' When CommonTasks is not Ready, registry values are still restored unless it
                 ' reported HasError; user parameters are restored only on the ready path.
-                If myReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.HasError Then
+                If myReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     My.Component.TestComplete.RestoreRegistryValues(myUserParameters)
                 End If
 
@@ -423,7 +423,7 @@ Friend Class AU7x8411
 
             myReadyState = My.Component.TestComplete.FinalTasks(Me.Paths)
 
-            If myReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return myReadyState
             End If
 

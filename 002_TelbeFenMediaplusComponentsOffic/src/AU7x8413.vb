@@ -68,23 +68,23 @@ Friend Class AU7x8413
             Dim state As AssignedUnit.ReadyState
 
             state = My.Component.PreInit.initAU(Resources)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then Return state
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return state
 
             state = My.Component.PreInit.IsValidApplication()
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then Return state
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return state
 
             state = My.Component.PreInit.IsDialogBoxClosed()
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then Return state
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return state
 
             ' Registry values are saved here so that TestComplete can restore them. This
             ' happens before the common tasks and the account check run.
             My.Component.PreInit.SaveRegistryValues(Me.userParams)
 
             state = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Me.Paths)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then Return state
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return state
 
             state = My.Component.PreInit.isCorrectAccount()
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then Return state
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return state
 
             ' User parameters are saved only after the account check passes. TestComplete
             ' restores them through RestoreParamUser.
@@ -95,7 +95,7 @@ Friend Class AU7x8413
             Me.commonTools.displayExplorer(OlDefaultFolders.olFolderInbox, OlWindowState.olMaximized)
 
             state = My.Component.PreInit.FinalTasks()
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return state
             End If
@@ -137,7 +137,7 @@ Friend Class AU7x8413
 
             Dim state As AssignedUnit.ReadyState
             state = My.Component.Init.CommonTasks()
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return state
             End If
@@ -191,7 +191,7 @@ Friend Class AU7x8413
 
             Dim state As AssignedUnit.ReadyState
             state = My.Component.InitComplete.CommonTasks()
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return state
             End If
@@ -231,7 +231,7 @@ Friend Class AU7x8413
             My.Component.ApplicationManager.Application.ActiveExplorer.CommandBars.ExecuteMso("GotoTasks")
 
             state = My.Component.InitComplete.FinalTasks(True)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return state
             End If
@@ -270,18 +270,18 @@ Friend Class AU7x8413
 
             Dim state As AssignedUnit.ReadyState
             state = My.Component.PreTest.CommonTasks()
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then Return state
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return state
 
             state = My.Component.PreTest.hasExplorer()
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then Return state
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return state
             My.Component.ApplicationManager.Activate(False)
 
             ' Testing goes ahead only if the exercise folder created in Init still exists.
             state = My.Component.PreTest.FolderExists(Me.jalralorManager.getJalralorExerciseFolder(OlDefaultFolders.olFolderTasks))
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then Return state
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return state
 
             state = My.Component.PreTest.FinalTasks()
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
@@ -333,7 +333,7 @@ Friend Class AU7x8413
                 ' --- Aucun item de créé dans la boîte des journaux
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' An entry the learner still has open is brought to the front first. The scoring
@@ -351,7 +351,7 @@ Friend Class AU7x8413
                 ' --- Item non créé
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' --- Item créé
@@ -365,7 +365,7 @@ Friend Class AU7x8413
             If CType(Me.jalralorManager.getObjectTaggedFromFolder("JALRALOR", journal), TaskItem) Is Nothing Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             result.Score = 100
@@ -384,7 +384,7 @@ Friend Class AU7x8413
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString, "Test")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -408,10 +408,10 @@ Friend Class AU7x8413
         Try
             Dim state As AssignedUnit.ReadyState
             state = My.Component.TestComplete.CommonTasks()
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On Abort the saved registry values are not restored. For any other state
                 ' that is not Ready they are restored before returning.
-                If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Abort Then
+                If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     My.Component.TestComplete.RestoreRegistryValues(Me.userParams)
                 End If
                 Return state
@@ -498,7 +498,7 @@ Friend Class AU7x8413
 
             My.Component.TestComplete.RestoreRegistryValues(Me.userParams)
             state = My.Component.TestComplete.FinalTasks(Me.Paths)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return state
             End If
 

@@ -16,7 +16,7 @@ Friend Class AU7x888001
 
 #Region "Properties"
 
-    Public Overrides ReadOnly Property Type() As TelbeFen.Mediaplus.Components.AssignedUnitModel.enuAuType
+    Public Overrides ReadOnly Property Type() As AssignedUnitModel.enuAuType
         Get
             Return AssignedUnitModel.enuAuType.Html
         End Get

@@ -81,7 +81,7 @@ Friend Class AU7x888003 : Inherits AssignedUnitModel
             Dim loc_readyState As AssignedUnit.ReadyState = My.Component.PreInit.initAU(Resources)
             ' Any state other than PREINIT_OK is handed back unchanged, and the container is
             ' not created.
-            If loc_readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.PREINIT_OK Then
+            If loc_readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return loc_readyState
             End If
 
@@ -89,7 +89,7 @@ Friend Class AU7x888003 : Inherits AssignedUnitModel
             loc_readyState = My.Component.PreInit.IsHtmlFileExist(loc_Cmn.CombineUrl(Paths.BaseAnimatedAusUri, _
             My.Component.Resources.AuResources.GetStringValue("Var_AnimComp_Reference"), _
             My.Component.Resources.AuResources.GetStringValue("HtmlContainer_FileName")))
-            If loc_readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.PREINIT_OK Then
+            If loc_readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return loc_readyState
 
@@ -188,7 +188,7 @@ Friend Class AU7x888003 : Inherits AssignedUnitModel
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
         ' Returns NO_ERROR directly and does not call the base Test.
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.NO_ERROR)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 #End Region
 

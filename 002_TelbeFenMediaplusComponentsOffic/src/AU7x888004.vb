@@ -86,7 +86,7 @@ Friend Class AU7x888004 : Inherits AssignedUnitModel
 
         Try
             Dim loc_readyState As AssignedUnit.ReadyState = My.Component.PreInit.initAU(Resources)
-            If loc_readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.PREINIT_OK Then
+            If loc_readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return loc_readyState
             End If
 
@@ -96,7 +96,7 @@ Friend Class AU7x888004 : Inherits AssignedUnitModel
             My.Component.Resources.AuResources.GetStringValue("Var_AnimComp_Reference"), _
             My.Component.Resources.AuResources.GetStringValue("HtmlContainer_FileName")))
 
-            If loc_readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.PREINIT_OK Then
+            If loc_readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return loc_readyState
             End If
@@ -191,7 +191,7 @@ Friend Class AU7x888004 : Inherits AssignedUnitModel
             Throw loc_WAEx
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.NO_ERROR)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 #End Region
 

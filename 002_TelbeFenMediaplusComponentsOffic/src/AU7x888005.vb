@@ -55,7 +55,7 @@ Friend Class AU7x888005
 
         TraceHelp.DebutTrace(Me.GetType.ToString, "PreInit")
         Try
-            rs = TelbeFen.Mediaplus.Components.Office.V2016.Outlook.My.Component.PreInit.initAU(Resources)
+            rs = TelbeFen.Mediaplus.Components.Office.V2016.Outlook.AssignedUnits.My.Component.PreInit.initAU(Resources)
             ' A non-Ok state from the shared setup is returned as is, and the base PreInit is
             ' not run.
             If rs.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
@@ -64,7 +64,7 @@ Friend Class AU7x888005
 
             ' This URL must be built exactly as in Init. Otherwise the file checked here is
             ' not the one loaded there.
-            rs = TelbeFen.Mediaplus.Components.Office.V2016.Outlook.My.Component.PreInit.IsHtmlFileExist(tools.CombineUrl(Me.Paths.BaseAnimatedAusUri, _
+            rs = TelbeFen.Mediaplus.Components.Office.V2016.Outlook.AssignedUnits.My.Component.PreInit.IsHtmlFileExist(tools.CombineUrl(Me.Paths.BaseAnimatedAusUri, _
                                                                      My.Component.Resources.AuResources.GetStringValue("Var_AnimComp_Reference"), _
                                                                      My.Component.Resources.AuResources.GetStringValue("HtmlContainer_FileName")))
             If rs.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
@@ -72,7 +72,7 @@ Friend Class AU7x888005
                 Return rs
             End If
 
-            My.Component.ApplicationManager.InitHtmlContainer(TelbeFen.Mediaplus.Components.Office.V2016.Outlook.My.Component.Resources.AuResources.Title)
+            My.Component.ApplicationManager.InitHtmlContainer(TelbeFen.Mediaplus.Components.Office.V2016.Outlook.AssignedUnits.My.Component.Resources.AuResources.Title)
         Catch ex As Common.Exceptions.WindowsApplicationException
             ' Exceptions already wrapped pass through unchanged, so their own ErrorNumber is
             ' kept. This clause must stay ahead of the System.Exception clause, which would
@@ -157,9 +157,9 @@ Friend Class AU7x888005
             ' The message follows the score: 0 always gets Html_Response_A_AnimComp and 100
             ' always gets Html_WellDone_AnimComp.
             If result.Score = 0 Then
-                result.Message = TelbeFen.Mediaplus.Components.Office.V2016.Outlook.My.Component.Resources.AuResources.GetBaseStringValue("Html_Response_A_AnimComp")
+                result.Message = TelbeFen.Mediaplus.Components.Office.V2016.Outlook.AssignedUnits.My.Component.Resources.AuResources.GetBaseStringValue("Html_Response_A_AnimComp")
             Else
-                result.Message = TelbeFen.Mediaplus.Components.Office.V2016.Outlook.My.Component.Resources.AuResources.GetBaseStringValue("Html_WellDone_AnimComp")
+                result.Message = TelbeFen.Mediaplus.Components.Office.V2016.Outlook.AssignedUnits.My.Component.Resources.AuResources.GetBaseStringValue("Html_WellDone_AnimComp")
             End If
         Catch ex As Common.Exceptions.WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "Test")

@@ -55,7 +55,7 @@ Friend Class AU7x888006
 
         TraceHelp.DebutTrace(Me.GetType.ToString, "PreInit")
         Try
-            rs = TelbeFen.Mediaplus.Components.Office.V2016.Outlook.My.Component.PreInit.initAU(Resources)
+            rs = TelbeFen.Mediaplus.Components.Office.V2016.Outlook.AssignedUnits.My.Component.PreInit.initAU(Resources)
             ' A failing shared setup is handed back unchanged, and the base PreInit is
             ' skipped.
             If rs.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
@@ -64,14 +64,14 @@ Friend Class AU7x888006
 
             ' This must match the URL built in Init, so the file that was checked is the file
             ' that gets loaded.
-            rs = TelbeFen.Mediaplus.Components.Office.V2016.Outlook.My.Component.PreInit.IsHtmlFileExist(tools.CombineUrl(Me.Paths.BaseAnimatedAusUri, _
+            rs = TelbeFen.Mediaplus.Components.Office.V2016.Outlook.AssignedUnits.My.Component.PreInit.IsHtmlFileExist(tools.CombineUrl(Me.Paths.BaseAnimatedAusUri, _
                                                                      My.Component.Resources.AuResources.GetStringValue("Var_AnimComp_Reference"), _
                                                                      My.Component.Resources.AuResources.GetStringValue("HtmlContainer_FileName")))
             If rs.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return rs
             End If
-            My.Component.ApplicationManager.InitHtmlContainer(TelbeFen.Mediaplus.Components.Office.V2016.Outlook.My.Component.Resources.AuResources.Title)
+            My.Component.ApplicationManager.InitHtmlContainer(TelbeFen.Mediaplus.Components.Office.V2016.Outlook.AssignedUnits.My.Component.Resources.AuResources.Title)
         Catch ex As Common.Exceptions.WindowsApplicationException
             ' Exceptions already wrapped are rethrown as they are to keep their ErrorNumber.
             ' This clause must come before the System.Exception clause.
@@ -154,9 +154,9 @@ Friend Class AU7x888006
             ' The feedback is chosen from the score, so 0 always gets Html_Response_A_AnimComp
             ' and 100 always gets Html_WellDone_AnimComp.
             If result.Score = 0 Then
-                result.Message = TelbeFen.Mediaplus.Components.Office.V2016.Outlook.My.Component.Resources.AuResources.GetBaseStringValue("Html_Response_A_AnimComp")
+                result.Message = TelbeFen.Mediaplus.Components.Office.V2016.Outlook.AssignedUnits.My.Component.Resources.AuResources.GetBaseStringValue("Html_Response_A_AnimComp")
             Else
-                result.Message = TelbeFen.Mediaplus.Components.Office.V2016.Outlook.My.Component.Resources.AuResources.GetBaseStringValue("Html_WellDone_AnimComp")
+                result.Message = TelbeFen.Mediaplus.Components.Office.V2016.Outlook.AssignedUnits.My.Component.Resources.AuResources.GetBaseStringValue("Html_WellDone_AnimComp")
             End If
         Catch ex As Common.Exceptions.WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "Test")

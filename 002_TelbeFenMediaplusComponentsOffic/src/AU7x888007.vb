@@ -27,7 +27,7 @@ Class AU7x888007
     End Enum
 
 #Region "Proprietés"
-    Public Overrides ReadOnly Property Type() As TelbeFen.Mediaplus.Components.Office.V2016.Outlook.AssignedUnitModel.enuAuType
+    Public Overrides ReadOnly Property Type() As TelbeFen.Mediaplus.Components.Office.V2016.Outlook.AssignedUnits.AssignedUnitModel.enuAuType
         Get
             Return enuAuType.Html
         End Get

@@ -61,7 +61,7 @@ Inherits AssignedUnitModel
             '***************************
             Dim etat As ReadyState
             etat = My.Component.PreInit.initAU(Me.Resources)
-            If etat.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If etat.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return etat
             End If
 
@@ -73,7 +73,7 @@ Inherits AssignedUnitModel
 
             ' A non-Ready state from either check returns before the HTML container hook is set up
             ' and before the base PreInit runs.
-            If etat.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If etat.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return etat
             End If
@@ -198,7 +198,7 @@ Inherits AssignedUnitModel
         ' A score of 0 still returns Ready, because failing the exercise is a result and not an
         ' error.
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New ReadyState(ReadyState.EnuReadyState.Ready)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
     End Function
 

@@ -49,7 +49,7 @@ Friend Class _AUModel
             ' When the dialog check is not Ready, the method returns here before any registry
             ' value is saved.
             Dim tmpState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.PreInit.IsDialogBoxClosed()
-            If tmpState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return tmpState
+            If tmpState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return tmpState
 
             ' Start a commun source code throught the shared component
             My.Component.PreInit.SaveRegistryValues(savedUserParameters)
@@ -58,7 +58,7 @@ Friend Class _AUModel
             ' still returns before FinalTasks and SaveParamUser run.
             tmpState = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Paths)
 
-            If tmpState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return tmpState
+            If tmpState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return tmpState
             ' End a commun source code throught the shared component
             My.Component.PreInit.FinalTasks()
             ' This fills the same object that TestComplete restores, so both calls must keep
@@ -146,10 +146,10 @@ Friend Class _AUModel
             ' The common checks run first, then the explorer check. Either one failing returns
             ' before the application is activated.
             Dim tmpState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks()
-            If tmpState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return tmpState
+            If tmpState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return tmpState
 
             tmpState = My.Component.PreTest.hasExplorer()
-            If tmpState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return tmpState
+            If tmpState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return tmpState
 
             ' The application is brought forward only after both checks have returned Ready.
             My.Component.ApplicationManager.Activate(True)
@@ -199,7 +199,7 @@ Friend Class _AUModel
             WriteLine("FIN function " & Me.GetType.ToString & ".Test")
         End Try
         ' Do not touch these lines -- END --
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     ' Called after the test phase
@@ -211,7 +211,7 @@ Friend Class _AUModel
         Try
             Dim tmpState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks()
             ' On a non-Ready state the saved user settings are not restored on this path.
-            If tmpState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return tmpState
+            If tmpState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return tmpState
 
             ' Do not touch these lines -- BEGIN --
             My.Component.TestComplete.RestoreParamUser(savedUserParameters)

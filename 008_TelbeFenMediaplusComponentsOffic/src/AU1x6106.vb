@@ -71,14 +71,14 @@ Friend Class AU1x6106 : Inherits AssignedUnitModel
         '!!//ENDPREINIT DO NOT REMOVE THIS
             ' Tasks to be done before loading document(s)
             Dim ready As AssignedUnit.ReadyState = My.Component.PreInit.initAU(Resources)
-            If ready.ReadyState <> AssignedUnit.ReadyState.enuReadyState.IS_READY Then Return ready
+            If ready.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then Return ready
         '!!//BEGINCUSTOMCODE PREINIT AU1x6106.PreInit Write your custom code here
         'Tache a passer avant le preinit
 
             ' Condition d'exclusion
             ready = My.Component.PreInit.IsValidApplication()
             ' Returning here leaves the working folder and the saved user parameters untouched.
-            If ready.ReadyState <> AssignedUnit.ReadyState.enuReadyState.IS_READY Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreInit")
                 Return ready
             End If
@@ -128,7 +128,7 @@ Friend Class AU1x6106 : Inherits AssignedUnitModel
         '!!//ENDINIT DO NOT REMOVE THIS
             Dim ready As AssignedUnit.ReadyState
             ready = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
-            If ready.ReadyState <> AssignedUnit.ReadyState.enuReadyState.IS_READY Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "Init")
                 Return ready
             End If
@@ -191,7 +191,7 @@ Friend Class AU1x6106 : Inherits AssignedUnitModel
             ' Tasks to be done before loading document(s)
             Dim ready As AssignedUnit.ReadyState
             ready = My.Component.InitComplete.CommonTasks()
-            If ready.ReadyState <> AssignedUnit.ReadyState.enuReadyState.IS_READY Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "InitComplete")
                 Return ready
             End If
@@ -216,7 +216,7 @@ Friend Class AU1x6106 : Inherits AssignedUnitModel
             ready = My.Component.InitComplete.FinalTasks()
             ' The baselines above are already captured even when FinalTasks returns a non-ready
             ' state.
-            If ready.ReadyState <> AssignedUnit.ReadyState.enuReadyState.IS_READY Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "InitComplete")
                 Return ready
             End If
@@ -248,7 +248,7 @@ Friend Class AU1x6106 : Inherits AssignedUnitModel
             ' Tasks to be done before user test
             Dim ready As AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks()
 
-            If ready.ReadyState <> AssignedUnit.ReadyState.enuReadyState.IS_READY Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreTest")
                 Return ready
             End If
@@ -260,62 +260,62 @@ Friend Class AU1x6106 : Inherits AssignedUnitModel
             ' Teste si la base de donnee est ouverte
             ready = My.Component.PreTest.IsDatabaseOpened(Paths("File_DestinationName_1"), Paths)
             ' Every later check needs the working database to be open.
-            If ready.ReadyState <> AssignedUnit.ReadyState.enuReadyState.IS_READY Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreTest")
                 Return ready
             End If
             ' Teste si la table existe
             ready = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If ready.ReadyState <> AssignedUnit.ReadyState.enuReadyState.IS_READY Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreTest")
                 Return ready
             End If
             ' Teste si la table est ouverte
             ready = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If ready.ReadyState <> AssignedUnit.ReadyState.enuReadyState.IS_READY Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreTest")
                 Return ready
             End If
             ' Teste si la table est active
             ready = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If ready.ReadyState <> AssignedUnit.ReadyState.enuReadyState.IS_READY Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreTest")
                 Return ready
             End If
             ' Teste si l'on n'est pas en mode edition du champ
             ready = My.Component.PreTest.IsInEditMode(False)
-            If ready.ReadyState <> AssignedUnit.ReadyState.enuReadyState.IS_READY Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreTest")
                 Return ready
             End If
             ' Teste si l'on n'est pas en mode modification du design de la table
             ready = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If ready.ReadyState <> AssignedUnit.ReadyState.enuReadyState.IS_READY Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreTest")
                 Return ready
             End If
             ' Teste si la table est ouverte en mode datasheet
             ready = My.Component.PreTest.isTableViewOk(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcCurrentView.acCurViewDatasheet)
-            If ready.ReadyState <> AssignedUnit.ReadyState.enuReadyState.IS_READY Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreTest")
                 Return ready
             End If
             ' Teste si la table contient les champs necessaires
             ready = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("Var_Table"), initFieldTable)
-            If ready.ReadyState <> AssignedUnit.ReadyState.enuReadyState.IS_READY Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreTest")
                 Return ready
             End If
             ' Teste le nombre d'enregistrement
             ready = My.Component.PreTest.CountRecord(My.Component.Resources.AuResources.GetStringValue("Var_Table"), countRecord)
-            If ready.ReadyState <> AssignedUnit.ReadyState.enuReadyState.IS_READY Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreTest")
                 Return ready
             End If
         '!!//ENDCUSTOMCODE
             ready = My.Component.PreTest.FinalTasks
             ' Tasks to be done after user test
-            If ready.ReadyState <> AssignedUnit.ReadyState.enuReadyState.IS_READY Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreTest")
                 Return ready
             End If
@@ -356,7 +356,7 @@ Friend Class AU1x6106 : Inherits AssignedUnitModel
                 ' 100.
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
                 FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.IS_READY)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.Ok)
             End If
             ' resultat si egal
             result.Score = 100
@@ -378,7 +378,7 @@ Friend Class AU1x6106 : Inherits AssignedUnitModel
 
         FinTrace(Me.GetType.ToString, "Test", "Ok")
 
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.IS_READY)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.Ok)
 
     End Function
 
@@ -394,15 +394,15 @@ Friend Class AU1x6106 : Inherits AssignedUnitModel
             Dim ready As AssignedUnit.ReadyState
 
             ready = My.Component.TestComplete.CommonTasks()
-            If ready.ReadyState <> AssignedUnit.ReadyState.enuReadyState.IS_READY Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 ' Files are closed only when CommonTasks reports IS_ERROR. Any other non-ready
                 ' state returns with the working files still open.
-                If ready.ReadyState = AssignedUnit.ReadyState.enuReadyState.IS_ERROR Then
+                If ready.ReadyState = AssignedUnit.ReadyState.enuReadyState.Ko Then
                     'On ferme ici tous les fichiers
                     Dim readyClose As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     ' If closing also fails, its state is returned instead of the original error
                     ' state.
-                    If readyClose.ReadyState <> AssignedUnit.ReadyState.enuReadyState.IS_READY Then
+                    If readyClose.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                         FinTrace(Me.GetType.ToString, "TestComplete")
                         Return readyClose
                     End If
@@ -414,7 +414,7 @@ Friend Class AU1x6106 : Inherits AssignedUnitModel
             My.Component.TestComplete.RestoreParamDatabase(savedUserParameters)
             My.Component.TestComplete.CloseWorkingFile(Paths("File_DestinationName_1"), Paths)
             ready = My.Component.TestComplete.CloseOtherFiles()
-            If ready.ReadyState <> AssignedUnit.ReadyState.enuReadyState.IS_READY Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "TestComplete")
                 Return ready
             End If
@@ -423,7 +423,7 @@ Friend Class AU1x6106 : Inherits AssignedUnitModel
             My.Component.TestComplete.RestoreParamUser(savedUserParameters)
             ' The working folder is closed last, after every other file has been released.
             ready = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-            If ready.ReadyState <> AssignedUnit.ReadyState.enuReadyState.IS_READY Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "TestComplete")
                 Return ready
             End If

@@ -60,13 +60,13 @@ Friend Class AU1x6108
         Try
             'Initialisation de l'AU
             Dim uscResult As ReadyState = My.Component.PreInit.initAU(Resources)
-            If uscResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If uscResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return uscResult
             End If
 
             'Verification de la validité de la version de l'application
             uscResult = My.Component.PreInit.IsValidApplication()
-            If uscResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If uscResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return uscResult
             End If
@@ -111,7 +111,7 @@ Friend Class AU1x6108
         Try
             'Initialisation de l'AU
             Dim uscResult As ReadyState = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
-            If uscResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If uscResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return uscResult
             End If
@@ -155,7 +155,7 @@ Friend Class AU1x6108
         Try
             'taches communes
             Dim ReadyState As ReadyState = My.Component.InitComplete.CommonTasks()
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return ReadyState
             End If
@@ -174,7 +174,7 @@ Friend Class AU1x6108
 
             'taches finales
             ReadyState = My.Component.InitComplete.FinalTasks()
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return ReadyState
             End If
@@ -209,7 +209,7 @@ Friend Class AU1x6108
 
             'taches communes
             Dim ReadyState As ReadyState = My.Component.PreTest.CommonTasks()
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyState
             End If
@@ -226,69 +226,69 @@ Friend Class AU1x6108
 
             'Vérification de l'ouverture de la base de données
             ReadyState = My.Component.PreTest.IsDatabaseOpened(Paths("File_DestinationName_1"), Paths)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyState
             End If
 
             'Vérification de l'existence de l'objet TABLE
             ReadyState = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyState
             End If
 
             'Vérification de l'ouverture des objets
             ReadyState = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyState
             End If
 
             'Vérification de l'activation des objets
             ReadyState = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyState
             End If
 
             'Vérification que l'application n'est pas en mode de saisie
             ReadyState = My.Component.PreTest.IsInEditMode(False)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyState
             End If
 
             'Vérification de la vue en mode Table courante
             ReadyState = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyState
             End If
 
             ReadyState = My.Component.PreTest.isTableViewOk(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcCurrentView.acCurViewDatasheet)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyState
             End If
 
             'Controle des champs de la table
             ReadyState = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("Var_Table"), initFieldTable)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyState
             End If
 
             'Controle de la valeur initiale du nombre d'enregistrements dans la table finale
             ReadyState = My.Component.PreTest.CountRecord(My.Component.Resources.AuResources.GetStringValue("Var_Table"), countRecord)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyState
             End If
 
             'taches finales
             ReadyState = My.Component.PreTest.FinalTasks()
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyState
             End If
@@ -325,21 +325,21 @@ Friend Class AU1x6108
 
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return New ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Test 2 : Vérification que aucune modification n'a eu lieu sur la table
             If ModifDataSheet(My.Component.ApplicationManager.Application) Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Test 3 : Vérification que l'enregistrement en cours est celui attendu
             If CType(My.Component.ApplicationManager.Application.Screen.ActiveDatasheet, Microsoft.Office.Interop.Access.Form).CurrentRecord <> CInt(My.Component.Resources.AuResources.GetStringValue("Var_Number")) Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'Tache réussie
@@ -356,7 +356,7 @@ Friend Class AU1x6108
             Throw wae
         End Try
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As ReadyState
@@ -369,13 +369,13 @@ Friend Class AU1x6108
 
             Dim uscResult As ReadyState = My.Component.TestComplete.CommonTasks
 
-            If uscResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If uscResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' In the Compatibility state, files in the working folder are still closed before
                 ' the state is returned.
-                If uscResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Compatibility Then
+                If uscResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim closeResult As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-                    If closeResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                    If closeResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return closeResult
                     End If
@@ -392,7 +392,7 @@ Friend Class AU1x6108
             'Fermeture du fichier de travail
             My.Component.TestComplete.CloseWorkingFile(Paths("File_DestinationName_1"), Me.Paths)
             uscResult = My.Component.TestComplete.CloseOtherFiles()
-            If uscResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If uscResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return uscResult
             End If
@@ -402,7 +402,7 @@ Friend Class AU1x6108
 
             'Purge du contenu du répertoire de travail
             uscResult = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-            If uscResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If uscResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return uscResult
             End If

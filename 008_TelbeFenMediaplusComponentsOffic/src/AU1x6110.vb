@@ -64,12 +64,12 @@ Friend Class AU1x6110
 
             Dim currentReadyState As ReadyState
             currentReadyState = My.Component.PreInit.initAU(Me.Resources)
-            If currentReadyState.ReadyState <> ReadyState.EnuReadyState.ReadyState_Ok Then
+            If currentReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return currentReadyState
             End If
 
             currentReadyState = My.Component.PreInit.IsValidApplication
-            If currentReadyState.ReadyState <> ReadyState.EnuReadyState.ReadyState_Ok Then
+            If currentReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return currentReadyState
             End If
@@ -118,7 +118,7 @@ Friend Class AU1x6110
 
             'Appel des commandes communes
             Dim currentReadyState As ReadyState = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
-            If currentReadyState.ReadyState <> ReadyState.EnuReadyState.ReadyState_Ok Then
+            If currentReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return currentReadyState
             End If
@@ -170,7 +170,7 @@ Friend Class AU1x6110
         Try
             'Appel des commandes communes
             Dim currentreadyState As ReadyState = My.Component.InitComplete.CommonTasks()
-            If currentreadyState.ReadyState <> ReadyState.EnuReadyState.ReadyState_Ok Then
+            If currentreadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return currentreadyState
             End If
@@ -185,7 +185,7 @@ Friend Class AU1x6110
             initFieldTable = common.getFields(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Tools.Common.paramField.name, True)
 
             currentreadyState = My.Component.InitComplete.FinalTasks()
-            If currentreadyState.ReadyState <> ReadyState.EnuReadyState.ReadyState_Ok Then
+            If currentreadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return currentreadyState
             End If
@@ -216,7 +216,7 @@ Friend Class AU1x6110
 
             'Appel des commandes communes
             Dim currentReadyState As ReadyState = My.Component.PreTest.CommonTasks()
-            If currentReadyState.ReadyState <> ReadyState.EnuReadyState.ReadyState_Ok Then
+            If currentReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return currentReadyState
             End If
@@ -226,56 +226,56 @@ Friend Class AU1x6110
 
             ' Vérifi la base de données (chemin du fichier, ouverture etc)
             currentReadyState = My.Component.PreTest.IsDatabaseOpened(Me.Paths.Item("File_DestinationName_1"), Me.Paths)
-            If currentReadyState.ReadyState <> ReadyState.EnuReadyState.ReadyState_Ok Then
+            If currentReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return currentReadyState
             End If
 
             currentReadyState = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Table"), AcObjectType.acTable)
-            If currentReadyState.ReadyState <> ReadyState.EnuReadyState.ReadyState_Ok Then
+            If currentReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return currentReadyState
             End If
 
             currentReadyState = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("Var_Table"), AcObjectType.acTable)
-            If currentReadyState.ReadyState <> ReadyState.EnuReadyState.ReadyState_Ok Then
+            If currentReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return currentReadyState
             End If
 
             currentReadyState = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("Var_Table"), AcObjectType.acTable)
-            If currentReadyState.ReadyState <> ReadyState.EnuReadyState.ReadyState_Ok Then
+            If currentReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return currentReadyState
             End If
 
             currentReadyState = My.Component.PreTest.IsInEditMode(False)
-            If currentReadyState.ReadyState <> ReadyState.EnuReadyState.ReadyState_Ok Then
+            If currentReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return currentReadyState
             End If
 
             currentReadyState = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Table"), AcObjectType.acTable)
-            If currentReadyState.ReadyState <> ReadyState.EnuReadyState.ReadyState_Ok Then
+            If currentReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return currentReadyState
             End If
 
             currentReadyState = My.Component.PreTest.isTableViewOk(My.Component.Resources.AuResources.GetStringValue("Var_Table"), AcCurrentView.acCurViewDatasheet)
-            If currentReadyState.ReadyState <> ReadyState.EnuReadyState.ReadyState_Ok Then
+            If currentReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return currentReadyState
             End If
 
             ' This compares the current fields with those captured in InitComplete.
             currentReadyState = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("Var_Table"), initFieldTable)
-            If currentReadyState.ReadyState <> ReadyState.EnuReadyState.ReadyState_Ok Then
+            If currentReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return currentReadyState
             End If
 
             currentReadyState = My.Component.PreTest.FinalTasks()
-            If currentReadyState.ReadyState <> ReadyState.EnuReadyState.ReadyState_Ok Then
+            If currentReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return currentReadyState
             End If
@@ -319,7 +319,7 @@ Friend Class AU1x6110
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
                 ' A wrong answer still returns ReadyState_Ok. Only the message tells it apart, and
                 ' the score is never set on this path.
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.ReadyState_Ok)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             ' Seek only works on a table-type recordset, so dbOpenTable is required here. The
             ' Index must be set before Seek is called.
@@ -334,7 +334,7 @@ Friend Class AU1x6110
             If rs.NoMatch = False Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.ReadyState_Ok)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'Accés OK
@@ -356,7 +356,7 @@ Friend Class AU1x6110
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.ReadyState_Ok)
+        Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
@@ -371,12 +371,12 @@ Friend Class AU1x6110
 
             ' On a warning, files in the working folder are closed, but the warning itself is
             ' still returned. Any other non-Ok state returns without closing anything.
-            If currentReadyState.ReadyState <> ReadyState.EnuReadyState.ReadyState_Ok Then
-                If currentReadyState.ReadyState = ReadyState.EnuReadyState.ReadyState_Warning Then
+            If currentReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                If currentReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
                     'Fermeture des fichiers ouverts
                     Dim closeReadyState As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
                     ' If closing fails, its state is returned instead of the original warning.
-                    If closeReadyState.ReadyState <> ReadyState.EnuReadyState.ReadyState_Ok Then
+                    If closeReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return closeReadyState
                     End If
@@ -391,7 +391,7 @@ Friend Class AU1x6110
             My.Component.TestComplete.CloseWorkingFile(Me.Paths.Item("File_DestinationName_1"), Me.Paths)
 
             currentReadyState = My.Component.TestComplete.CloseOtherFiles()
-            If currentReadyState.ReadyState <> ReadyState.EnuReadyState.ReadyState_Ok Then
+            If currentReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return currentReadyState
             End If
@@ -401,7 +401,7 @@ Friend Class AU1x6110
 
             'Fermeture des fichiers ouverts
             currentReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
-            If currentReadyState.ReadyState <> ReadyState.EnuReadyState.ReadyState_Ok Then
+            If currentReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return currentReadyState
             End If

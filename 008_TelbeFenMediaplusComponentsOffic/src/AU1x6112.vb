@@ -15,14 +15,14 @@ Imports Microsoft.Office.Interop
 ''' order matters.
 ''' </summary>
 Friend Class AU1x6112
-    Inherits TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.Tools.AssignedUnitModel
+    Inherits TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.AssignedUnitModel
 
     ''' <summary>
     ''' Settings are filled in PreInit and restored in TestComplete. Both phases must run on
     ''' this same instance.
     ''' </summary>
     Private userParams As New UserParameters()
-    Private commonTools As New Common()
+    Private commonTools As New Tools.Common()
     Private dialogBoxTool As New DialogBox
     ''' <summary>
     ''' initFieldTable and initCountRecord are set in InitComplete and read in PreTest. Until
@@ -119,7 +119,7 @@ Friend Class AU1x6112
             folderInfos.DestinationFolder = Paths.WorkingFolder
 
             ' The destination resource key File_DestinationName_1 is the key later passed to
-            ' Paths.Path to find the working file in Init, PreTest and TestComplete.
+            ' Paths.Item to find the working file in Init, PreTest and TestComplete.
             filesInfos = New FileInfos(My.Component.Resources.AuResources.GetStringValue("File_SourceName_1"), My.Component.Resources.AuResources.GetStringValue("File_DestinationName_1"))
             folderInfos.FileInfosList.Add(filesInfos)
 
@@ -131,7 +131,7 @@ Friend Class AU1x6112
             '************************************************************
             'Ouverture des fichiers source et/ou de travail pour l'AU
             '************************************************************
-            My.Component.ApplicationManager.Application.OpenCurrentDatabase(Paths.Path("File_DestinationName_1"), False, "")
+            My.Component.ApplicationManager.Application.OpenCurrentDatabase(Paths.Item("File_DestinationName_1"), False, "")
 
             My.Component.Init.FinalTasks()
 
@@ -174,7 +174,7 @@ Friend Class AU1x6112
 
             ' This is the baseline of field names. PreTest passes it to FieldTableOK to check
             ' the trainee's table against the columns present at the start.
-            initFieldTable = commonTools.getFields(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Common.paramField.name, True)
+            initFieldTable = commonTools.getFields(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Tools.Common.paramField.name, True)
 
             ' This is the baseline row count, read from the table definition after the working
             ' copy was opened. PreTest compares the current count against it through
@@ -223,7 +223,7 @@ Friend Class AU1x6112
 
             ' The application is brought to the front before checking which database is open.
             My.Component.ApplicationManager.Activate()
-            resPreTest = My.Component.PreTest.IsDatabaseOpened(Paths.Path("File_DestinationName_1"), Paths)
+            resPreTest = My.Component.PreTest.IsDatabaseOpened(Paths.Item("File_DestinationName_1"), Paths)
             If resPreTest.ReadyState <> ABase.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return resPreTest
@@ -404,7 +404,7 @@ Friend Class AU1x6112
             If resTestComplete.ReadyState <> ABase.EnuReadyState.Ok Then
                 ' Only a Warning closes the files left in the working folder before returning.
                 ' Any other state that is not Ok is returned without closing anything.
-                If resTestComplete.ReadyState = ABase.EnuReadyState.Warning Then
+                If resTestComplete.ReadyState = ABase.EnuReadyState.Ko Then
                     Dim resCloseAll As ABase = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If resCloseAll.ReadyState <> ABase.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
@@ -421,7 +421,7 @@ Friend Class AU1x6112
                 '**************************************************************************************************************************
                 'CloseWorkingFile()
                 '**************************************************************************************************************************
-                My.Component.TestComplete.CloseWorkingFile(Paths.Path("File_DestinationName_1"), Paths)
+                My.Component.TestComplete.CloseWorkingFile(Paths.Item("File_DestinationName_1"), Paths)
                 '**************************************************************************************************************************
                 'CloseOtherFiles()
                 '**************************************************************************************************************************

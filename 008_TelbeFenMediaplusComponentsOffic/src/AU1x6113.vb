@@ -80,11 +80,11 @@ Friend Class AU1x6113
 
             Dim state As AssignedUnit.ReadyState = My.Component.PreInit.initAU(Resources)
 
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then Return state
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return state
 
             state = My.Component.PreInit.IsValidApplication()
 
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return state
             End If
@@ -134,7 +134,7 @@ Friend Class AU1x6113
 
             Dim state As AssignedUnit.ReadyState = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
 
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return state
             End If
@@ -191,7 +191,7 @@ Friend Class AU1x6113
         Try
 
             Dim state As AssignedUnit.ReadyState = My.Component.InitComplete.CommonTasks()
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return state
             End If
@@ -214,7 +214,7 @@ Friend Class AU1x6113
 
             state = My.Component.InitComplete.FinalTasks()
 
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return state
             End If
@@ -246,7 +246,7 @@ Friend Class AU1x6113
         Try
 
             Dim state As AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks()
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
@@ -257,57 +257,57 @@ Friend Class AU1x6113
             ' The checks run in this order, and the first one that is not ready is returned.
             ' The learner therefore sees the message for the earliest problem only.
             state = My.Component.PreTest.IsDatabaseOpened(Paths.Item("File_DestinationName_1"), Paths)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
             state = My.Component.PreTest.isObjectExist(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
             state = My.Component.PreTest.isObjectOpened(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
             state = My.Component.PreTest.isObjectActivated(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
             state = My.Component.PreTest.IsInEditMode(False)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
             state = My.Component.PreTest.IsValidMode(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
             state = My.Component.PreTest.isTableViewOk(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcCurrentView.acCurViewDatasheet)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
             ' Compares against the field names captured in InitComplete.
             state = My.Component.PreTest.FieldTableOK(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Table"), Me.initFieldTable)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
             ' Compares against the record count captured in InitComplete.
             state = My.Component.PreTest.CountRecord(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Table"), Me.countRecord)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
@@ -315,13 +315,13 @@ Friend Class AU1x6113
             ' Runs after the field and record-count checks, so data values changed without
             ' adding or removing rows are caught here.
             state = FindTownTitle()
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
             state = My.Component.PreTest.FinalTasks()
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
@@ -364,7 +364,7 @@ Friend Class AU1x6113
             If My.Component.ApplicationManager.Application.Screen.ActiveDatasheet.FilterOn = False OrElse My.Component.ApplicationManager.Application.Screen.ActiveDatasheet.Filter.Replace("[", "").Replace("]", "").IndexOf(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_FilterTitle")) = -1 Then
                 result.Message = CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Html_Response_A")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.IsReady)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' The title clause must appear as field="value" with no spaces. For example, with
@@ -373,7 +373,7 @@ Friend Class AU1x6113
             If (My.Component.ApplicationManager.Application.Screen.ActiveDatasheet.Filter.Replace("[", "").Replace("]", "").IndexOf(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_FilterTitle") & "=" & """" & CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Title") & """")) = -1 Then
                 result.Message = CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.IsReady)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' No "=" is inserted before the quoted town, unlike the title check. The matched
@@ -382,7 +382,7 @@ Friend Class AU1x6113
             If (My.Component.ApplicationManager.Application.Screen.ActiveDatasheet.Filter.Replace("[", "").Replace("]", "").IndexOf(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_FilterVille") & """" & CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Ville") & """")) = -1 Then
                 result.Message = CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.IsReady)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Only these two exact layouts pass: "(((T))) AND (U)" with the town clause T
@@ -398,7 +398,7 @@ Friend Class AU1x6113
             If My.Component.ApplicationManager.Application.Screen.ActiveDatasheet.Filter.Replace("[", "").Replace("]", "").ToLower() <> criteres.ToLower() And My.Component.ApplicationManager.Application.Screen.ActiveDatasheet.Filter.Replace("[", "").Replace("]", "").ToLower() <> criteres2.ToLower Then
                 result.Message = CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Html_Response_D")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.IsReady)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             result.Score = 100
@@ -416,7 +416,7 @@ Friend Class AU1x6113
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.IsReady)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -432,13 +432,13 @@ Friend Class AU1x6113
 
             Dim state As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks()
 
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only a Test_IsReady state closes the files in the working folder before
                 ' being returned. Any other state that is not ready is returned without
                 ' closing them.
-                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Test_IsReady Then
+                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim closeState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
-                    If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+                    If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return closeState
                     End If
@@ -454,7 +454,7 @@ Friend Class AU1x6113
             My.Component.TestComplete.CloseWorkingFile(Paths.Item("File_DestinationName_1"), Paths)
 
             state = My.Component.TestComplete.CloseOtherFiles
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return state
             End If
@@ -462,7 +462,7 @@ Friend Class AU1x6113
             My.Component.TestComplete.RestoreParamUser(userParams)
 
             state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return state
             End If
@@ -541,7 +541,7 @@ Friend Class AU1x6113
             End If
 
             TraceHelp.FinTrace(Me.GetType.ToString, "FindTownTitle", "Ok")
-            Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.IsReady)
+            Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
         Catch ex As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "FindTownTitle")

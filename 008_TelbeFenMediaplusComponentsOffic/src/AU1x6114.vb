@@ -60,13 +60,13 @@ Friend Class AU1x6114
         Try
             Dim rs As ReadyState
 
-            rs = V2013.Access.My.Component.PreInit.initAU(Resources)
-            If rs.ReadyState <> ReadyState.EnuReadyState.rsReady Then
+            rs = V2013.Access.AssignedUnits.My.Component.PreInit.initAU(Resources)
+            If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return rs
             End If
 
-            rs = V2013.Access.My.Component.PreInit.IsValidApplication
-            If rs.ReadyState <> ReadyState.EnuReadyState.rsReady Then
+            rs = V2013.Access.AssignedUnits.My.Component.PreInit.IsValidApplication
+            If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace([GetType].ToString, "PreInit")
                 Return rs
             End If
@@ -77,15 +77,15 @@ Friend Class AU1x6114
 
             ' Saved into the same userParameters instance that TestComplete passes to
             ' RestoreParamDatabase, so this call must keep running before any restore.
-            V2013.Access.My.Component.PreInit.SaveRegistryValues(userParameters)
+            V2013.Access.AssignedUnits.My.Component.PreInit.SaveRegistryValues(userParameters)
 
-            V2013.Access.My.Component.PreInit.CommonTasks()
+            V2013.Access.AssignedUnits.My.Component.PreInit.CommonTasks()
 
             ' User settings go into userParameters here and come back through RestoreParamUser
             ' in TestComplete.
-            V2013.Access.My.Component.PreInit.SaveParamUser(userParameters)
+            V2013.Access.AssignedUnits.My.Component.PreInit.SaveParamUser(userParameters)
 
-            V2013.Access.My.Component.PreInit.FinalTasks(userParameters)
+            V2013.Access.AssignedUnits.My.Component.PreInit.FinalTasks(userParameters)
 
         Catch ex As WindowsApplicationException
             TraceHelp.FinTrace([GetType].ToString, "PreInit")
@@ -111,23 +111,23 @@ Friend Class AU1x6114
         Dim myFile1 As FileInfos
         Dim myFolder As FolderInfos
         Try
-            Dim rs As ReadyState = V2013.Access.My.Component.Init.CommonTasks(V2013.Access.My.Component.Resources.AuResources)
-            If rs.ReadyState <> ReadyState.EnuReadyState.rsReady Then
+            Dim rs As ReadyState = V2013.Access.AssignedUnits.My.Component.Init.CommonTasks(V2013.Access.AssignedUnits.My.Component.Resources.AuResources)
+            If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace([GetType].ToString, "Init")
                 Return rs
             End If
             myFolder = New FolderInfos()
             myFolder.SourceFolder = Paths.SourceFilePath
             myFolder.DestinationFolder = Paths.WorkingFolder
-            myFile1 = New FileInfos(V2013.Access.My.Component.Resources.AuResources.GetStringValue("File_SourceName_1"), V2013.Access.My.Component.Resources.AuResources.GetStringValue("File_DestinationName_1"))
+            myFile1 = New FileInfos(V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("File_SourceName_1"), V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("File_DestinationName_1"))
             myFolder.FileInfosList.Add(myFile1)
             FileSystem.FileCopy(myFolder, False)
 
             ' Opens the copied working file, not the source, in shared mode with an empty
             ' password.
-            V2013.Access.My.Component.ApplicationManager.Application.OpenCurrentDatabase(Paths("File_DestinationName_1"), False, "")
+            V2013.Access.AssignedUnits.My.Component.ApplicationManager.Application.OpenCurrentDatabase(Paths("File_DestinationName_1"), False, "")
 
-            V2013.Access.My.Component.Init.FinalTasks()
+            V2013.Access.AssignedUnits.My.Component.Init.FinalTasks()
 
         Catch ex As WindowsApplicationException
             TraceHelp.FinTrace([GetType].ToString, "Init")
@@ -151,33 +151,33 @@ Friend Class AU1x6114
         Try
             Dim rs As ReadyState
 
-            rs = V2013.Access.My.Component.InitComplete.CommonTasks
-            If rs.ReadyState <> ReadyState.EnuReadyState.rsReady Then
+            rs = V2013.Access.AssignedUnits.My.Component.InitComplete.CommonTasks
+            If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace([GetType].ToString, "InitComplete")
                 Return rs
             End If
 
             ' Selects the table in the navigation pane before it is opened.
-            V2013.Access.My.Component.ApplicationManager.Application.DoCmd.SelectObject(Microsoft.Office.Interop.Access.AcObjectType.acTable, V2013.Access.My.Component.Resources.AuResources.GetStringValue("Var_Table"), True)
+            V2013.Access.AssignedUnits.My.Component.ApplicationManager.Application.DoCmd.SelectObject(Microsoft.Office.Interop.Access.AcObjectType.acTable, V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("Var_Table"), True)
 
-            V2013.Access.My.Component.ApplicationManager.Application.DoCmd.OpenTable(V2013.Access.My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcView.acViewNormal, Microsoft.Office.Interop.Access.AcOpenDataMode.acEdit)
+            V2013.Access.AssignedUnits.My.Component.ApplicationManager.Application.DoCmd.OpenTable(V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcView.acViewNormal, Microsoft.Office.Interop.Access.AcOpenDataMode.acEdit)
 
 
             ' Snapshot of field names taken before the learner acts; PreTest fails if the
             ' table's fields no longer match it.
-            initFieldTable = commonTools.getFields(V2013.Access.My.Component.Resources.AuResources.GetStringValue("Var_Table"), Tools.Common.paramField.name, True)
+            initFieldTable = commonTools.getFields(V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("Var_Table"), Tools.Common.paramField.name, True)
 
             ' Row count snapshot; PreTest's CountRecord check uses it to detect added or
             ' deleted rows.
-            countRecord = V2013.Access.My.Component.ApplicationManager.Application.CurrentDb.TableDefs(V2013.Access.My.Component.Resources.AuResources.GetStringValue("Var_Table")).RecordCount
+            countRecord = V2013.Access.AssignedUnits.My.Component.ApplicationManager.Application.CurrentDb.TableDefs(V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("Var_Table")).RecordCount
 
             ' Screen.ActiveDatasheet needs an active datasheet, so this must stay after
             ' OpenTable.
-            V2013.Access.My.Component.ApplicationManager.Application.Screen.ActiveDatasheet.FilterOn = True
+            V2013.Access.AssignedUnits.My.Component.ApplicationManager.Application.Screen.ActiveDatasheet.FilterOn = True
 
 
-            rs = V2013.Access.My.Component.InitComplete.FinalTasks
-            If rs.ReadyState <> ReadyState.EnuReadyState.rsReady Then
+            rs = V2013.Access.AssignedUnits.My.Component.InitComplete.FinalTasks
+            If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace([GetType].ToString, "InitComplete")
                 Return rs
             End If
@@ -202,76 +202,76 @@ Friend Class AU1x6114
         Try
             Dim rs As ReadyState
 
-            rs = V2013.Access.My.Component.PreTest.CommonTasks
-            If rs.ReadyState <> ReadyState.EnuReadyState.rsReady Then
+            rs = V2013.Access.AssignedUnits.My.Component.PreTest.CommonTasks
+            If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace([GetType].ToString, "PreTest")
                 Return rs
             End If
 
             ' Access is brought to the front before the checks that look at the opened, active
             ' object.
-            V2013.Access.My.Component.ApplicationManager.Activate()
+            V2013.Access.AssignedUnits.My.Component.ApplicationManager.Activate()
 
-            rs = V2013.Access.My.Component.PreTest.IsDatabaseOpened(Paths("File_DestinationName_1"), Paths)
-            If rs.ReadyState <> ReadyState.EnuReadyState.rsReady Then
+            rs = V2013.Access.AssignedUnits.My.Component.PreTest.IsDatabaseOpened(Paths("File_DestinationName_1"), Paths)
+            If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace([GetType].ToString, "PreTest")
                 Return rs
             End If
 
-            rs = V2013.Access.My.Component.PreTest.isObjectExist(V2013.Access.My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If rs.ReadyState <> ReadyState.EnuReadyState.rsReady Then
+            rs = V2013.Access.AssignedUnits.My.Component.PreTest.isObjectExist(V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
+            If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace([GetType].ToString, "PreTest")
                 Return rs
             End If
 
-            rs = V2013.Access.My.Component.PreTest.isObjectOpened(V2013.Access.My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If rs.ReadyState <> ReadyState.EnuReadyState.rsReady Then
+            rs = V2013.Access.AssignedUnits.My.Component.PreTest.isObjectOpened(V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
+            If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace([GetType].ToString, "PreTest")
                 Return rs
             End If
 
-            rs = V2013.Access.My.Component.PreTest.isObjectActivated(V2013.Access.My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If rs.ReadyState <> ReadyState.EnuReadyState.rsReady Then
+            rs = V2013.Access.AssignedUnits.My.Component.PreTest.isObjectActivated(V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
+            If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace([GetType].ToString, "PreTest")
                 Return rs
             End If
 
-            rs = V2013.Access.My.Component.PreTest.IsInEditMode(False)
-            If rs.ReadyState <> ReadyState.EnuReadyState.rsReady Then
+            rs = V2013.Access.AssignedUnits.My.Component.PreTest.IsInEditMode(False)
+            If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace([GetType].ToString, "PreTest")
                 Return rs
             End If
 
-            rs = V2013.Access.My.Component.PreTest.IsValidMode(V2013.Access.My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If rs.ReadyState <> ReadyState.EnuReadyState.rsReady Then
+            rs = V2013.Access.AssignedUnits.My.Component.PreTest.IsValidMode(V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
+            If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace([GetType].ToString, "PreTest")
                 Return rs
             End If
 
             ' The expected view is passed as acCurViewPivotTable.
-            rs = V2013.Access.My.Component.PreTest.isTableViewOk(V2013.Access.My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcCurrentView.acCurViewPivotTable)
-            If rs.ReadyState <> ReadyState.EnuReadyState.rsReady Then
+            rs = V2013.Access.AssignedUnits.My.Component.PreTest.isTableViewOk(V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcCurrentView.acCurViewPivotTable)
+            If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace([GetType].ToString, "PreTest")
                 Return rs
             End If
 
             ' Fails when the learner changed the table's fields since InitComplete.
-            rs = V2013.Access.My.Component.PreTest.FieldTableOK(V2013.Access.My.Component.Resources.AuResources.GetStringValue("Var_Table"), initFieldTable)
-            If rs.ReadyState <> ReadyState.EnuReadyState.rsReady Then
+            rs = V2013.Access.AssignedUnits.My.Component.PreTest.FieldTableOK(V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("Var_Table"), initFieldTable)
+            If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace([GetType].ToString, "PreTest")
                 Return rs
             End If
 
             ' Compares the current row count with the value stored in InitComplete; if
             ' InitComplete did not run, the expected count is 0.
-            rs = V2013.Access.My.Component.PreTest.CountRecord(V2013.Access.My.Component.Resources.AuResources.GetStringValue("Var_Table"), countRecord)
-            If rs.ReadyState <> ReadyState.EnuReadyState.rsReady Then
+            rs = V2013.Access.AssignedUnits.My.Component.PreTest.CountRecord(V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("Var_Table"), countRecord)
+            If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace([GetType].ToString, "PreTest")
                 Return rs
             End If
 
-            rs = V2013.Access.My.Component.PreTest.FinalTasks
-            If rs.ReadyState <> ReadyState.EnuReadyState.rsReady Then
+            rs = V2013.Access.AssignedUnits.My.Component.PreTest.FinalTasks
+            If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace([GetType].ToString, "PreTest")
                 Return rs
             End If
@@ -299,18 +299,18 @@ Friend Class AU1x6114
             ' Reads the DAO TotalsRow property of the table definition. If the table has no
             ' such property, the lookup raises an error, which the generic Catch turns into a
             ' Test_Error exception rather than a failing answer.
-            If Not CBool(V2013.Access.My.Component.ApplicationManager.Application.CurrentDb.TableDefs(V2013.Access.My.Component.Resources.AuResources.GetStringValue("Var_Table")).Properties("TotalsRow").Value) Then
-                result.Message = V2013.Access.My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
+            If Not CBool(V2013.Access.AssignedUnits.My.Component.ApplicationManager.Application.CurrentDb.TableDefs(V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("Var_Table")).Properties("TotalsRow").Value) Then
+                result.Message = V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
                 TraceHelp.FinTrace([GetType].ToString, "Test", "Html_Response_A")
                 ' The totals row is off. The step still reports Ready but leaves Score unset;
                 ' only the path below awards points.
-                Return New ReadyState(ReadyState.EnuReadyState.rsReady)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
 
             ' Only one thing is checked, so an enabled totals row earns the full score.
             result.Score = 100
-            result.Message = V2013.Access.My.Component.Resources.AuResources.HtmlWellDone
+            result.Message = V2013.Access.AssignedUnits.My.Component.Resources.AuResources.HtmlWellDone
         Catch ex As WindowsApplicationException
             TraceHelp.FinTrace([GetType].ToString, "Test")
             Throw
@@ -322,21 +322,21 @@ Friend Class AU1x6114
             Throw excep
         End Try
         TraceHelp.FinTrace([GetType].ToString, "Test", "Ok")
-        Return New ReadyState(ReadyState.EnuReadyState.rsReady)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As ReadyState
         TraceHelp.DebutTrace([GetType].ToString, "TestComplete")
 
         Try
-            Dim rs As ReadyState = V2013.Access.My.Component.TestComplete.CommonTasks
-            If rs.ReadyState <> ReadyState.EnuReadyState.rsReady Then
+            Dim rs As ReadyState = V2013.Access.AssignedUnits.My.Component.TestComplete.CommonTasks
+            If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' Open files are closed only for the NotReady state. If that close fails, its
                 ' state is returned in place of rs. Other non-ready states return rs without
                 ' closing anything.
-                If rs.ReadyState = ReadyState.EnuReadyState.rsNotReady Then
-                    Dim rsClose As ReadyState = V2013.Access.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-                    If rsClose.ReadyState <> ReadyState.EnuReadyState.rsReady Then
+                If rs.ReadyState = ReadyState.EnuReadyState.Ko Then
+                    Dim rsClose As ReadyState = V2013.Access.AssignedUnits.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
+                    If rsClose.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace([GetType].ToString, "TestComplete")
                         Return rsClose
                     End If
@@ -345,30 +345,30 @@ Friend Class AU1x6114
                 Return rs
             End If
             ' restore parametres database
-            V2013.Access.My.Component.TestComplete.RestoreParamDatabase(userParameters)
+            V2013.Access.AssignedUnits.My.Component.TestComplete.RestoreParamDatabase(userParameters)
 
             ' Runs after RestoreParamDatabase, so database settings are restored while the
             ' working file is still open.
-            V2013.Access.My.Component.TestComplete.CloseWorkingFile(Paths("File_DestinationName_1"), Paths)
+            V2013.Access.AssignedUnits.My.Component.TestComplete.CloseWorkingFile(Paths("File_DestinationName_1"), Paths)
 
-            rs = V2013.Access.My.Component.TestComplete.CloseOtherFiles
-            If rs.ReadyState <> ReadyState.EnuReadyState.rsReady Then
+            rs = V2013.Access.AssignedUnits.My.Component.TestComplete.CloseOtherFiles
+            If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace([GetType].ToString, "TestComplete")
                 Return rs
             End If
 
             ' User settings are restored only after the working file and other files have been
             ' closed.
-            V2013.Access.My.Component.TestComplete.RestoreParamUser(userParameters)
+            V2013.Access.AssignedUnits.My.Component.TestComplete.RestoreParamUser(userParameters)
 
-            rs = V2013.Access.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-            If rs.ReadyState <> ReadyState.EnuReadyState.rsReady Then
+            rs = V2013.Access.AssignedUnits.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
+            If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace([GetType].ToString, "TestComplete")
                 Return rs
             End If
 
             ' Runs only when every close above returned Ready.
-            V2013.Access.My.Component.TestComplete.finalTasks(Paths.WorkingFolder)
+            V2013.Access.AssignedUnits.My.Component.TestComplete.finalTasks(Paths.WorkingFolder)
 
         Catch ex As WindowsApplicationException
             TraceHelp.FinTrace([GetType].ToString, "TestComplete")

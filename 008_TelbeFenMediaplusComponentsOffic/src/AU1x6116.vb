@@ -38,7 +38,7 @@ Friend Class AU1x6116
     ''' This one instance carries the saved settings from PreInit to TestComplete.
     ''' </summary>
     Private userParameters As New UserParameters
-    Private common As New Common
+    Private common As New Tools.Common
 
     Private dialogbox As New DialogBox
 
@@ -85,11 +85,11 @@ Friend Class AU1x6116
 
             vteCurReadyState = My.Component.PreInit.initAU(Resources)
 
-            If vteCurReadyState.ReadyState <> ReadyState.EnuReadyState.Continu Then Return vteCurReadyState
+            If vteCurReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then Return vteCurReadyState
 
             vteCurReadyState = My.Component.PreInit.IsValidApplication
 
-            If vteCurReadyState.ReadyState <> ReadyState.EnuReadyState.Continu Then
+            If vteCurReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return vteCurReadyState
             End If
@@ -105,14 +105,14 @@ Friend Class AU1x6116
             My.Component.PreInit.SaveParamUser(userParameters)
             My.Component.PreInit.FinalTasks(userParameters)
 
-        Catch vxpException As Editions.Common.Exceptions.WindowsApplicationException
+        Catch vxpException As TelbeFen.Common.Exceptions.WindowsApplicationException
             'Renvoi de l'exception à plus au niveau
             TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
             Throw
         Catch vxpException As System.Exception
             ' Any other exception is wrapped with this phase's error number and the original kept
             ' as the inner exception.
-            Dim vioBaseException As New Editions.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType().ToString, vxpException)
+            Dim vioBaseException As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType().ToString, vxpException)
 
             vioBaseException.ErrorNumber = enuExceptionNumber.AU1x6116_PreInit_Error
             Trace.TraceError("Error : " & vioBaseException.ToString)
@@ -140,7 +140,7 @@ Friend Class AU1x6116
             Dim vteCurReadyState As ReadyState
 
             vteCurReadyState = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
-            If vteCurReadyState.ReadyState <> ReadyState.EnuReadyState.Continu Then
+            If vteCurReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' Mandatory sentinel to before returning, decrement call stack 
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
                 Return vteCurReadyState
@@ -164,11 +164,11 @@ Friend Class AU1x6116
 
             My.Component.Init.FinalTasks()
 
-        Catch vxpException As Editions.Common.Exceptions.WindowsApplicationException
+        Catch vxpException As TelbeFen.Common.Exceptions.WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
             Throw
         Catch vxpException As System.Exception
-            Dim vioBaseException As New Editions.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString, vxpException)
+            Dim vioBaseException As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString, vxpException)
 
             vioBaseException.ErrorNumber = enuExceptionNumber.AU1x6116_Init_Error
             Trace.TraceError("Error : " & vioBaseException.ToString)
@@ -201,24 +201,24 @@ Friend Class AU1x6116
             vteCurReadyState = My.Component.InitComplete.CommonTasks()
             ' Cancelling or any other non-Continu state stops the phase here. FinalTasks is then
             ' never called.
-            If vteCurReadyState.ReadyState <> ReadyState.EnuReadyState.Continu Then
+            If vteCurReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' Mandatory sentinel to before returning, decrement call stack 
                 TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return vteCurReadyState
 
             End If
             vteCurReadyState = My.Component.InitComplete.FinalTasks()
-            If vteCurReadyState.ReadyState <> ReadyState.EnuReadyState.Continu Then
+            If vteCurReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' Mandatory sentinel to before returning, decrement call stack 
                 TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return vteCurReadyState
             End If
 
-        Catch vxpException As Editions.Common.Exceptions.WindowsApplicationException
+        Catch vxpException As TelbeFen.Common.Exceptions.WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
             Throw
         Catch vxpException As System.Exception
-            Dim vioBaseException As New Editions.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString, vxpException)
+            Dim vioBaseException As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString, vxpException)
 
             vioBaseException.ErrorNumber = enuExceptionNumber.AU1x6116_InitComplete_Error
             Trace.TraceError("Error : " & vioBaseException.ToString)
@@ -243,7 +243,7 @@ Friend Class AU1x6116
 
 
             vteCurReadyState = My.Component.PreTest.CommonTasks
-            If vteCurReadyState.ReadyState <> ReadyState.EnuReadyState.Continu Then
+            If vteCurReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' Mandatory sentinel to before returning, decrement call stack 
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return vteCurReadyState
@@ -255,30 +255,30 @@ Friend Class AU1x6116
             '---Code spécifique 
 
             vteCurReadyState = GetDatabase116()
-            If vteCurReadyState.ReadyState <> ReadyState.EnuReadyState.Continu Then
+            If vteCurReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return vteCurReadyState
             End If
 
             vteCurReadyState = My.Component.PreTest.IsInEditMode(False)
-            If vteCurReadyState.ReadyState <> ReadyState.EnuReadyState.Continu Then
+            If vteCurReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' Mandatory sentinel to before returning, decrement call stack 
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return vteCurReadyState
             End If
 
             vteCurReadyState = My.Component.PreTest.FinalTasks
-            If vteCurReadyState.ReadyState <> ReadyState.EnuReadyState.Continu Then
+            If vteCurReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' Mandatory sentinel to before returning, decrement call stack 
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return vteCurReadyState
             End If
 
-        Catch vxpException As Editions.Common.Exceptions.WindowsApplicationException
+        Catch vxpException As TelbeFen.Common.Exceptions.WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
             Throw
         Catch vxpException As System.Exception
-            Dim vioBaseException As New Editions.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType().ToString, vxpException)
+            Dim vioBaseException As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType().ToString, vxpException)
 
             vioBaseException.ErrorNumber = enuExceptionNumber.AU1x6116_PreTest_Error
             Trace.TraceError("Error : " & vioBaseException.ToString)
@@ -313,7 +313,7 @@ Friend Class AU1x6116
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_A")
                 ' A wrong answer is not an error. The phase still returns Continu with the default
                 ' score and message A, so TestComplete still runs its cleanup.
-                Return New ReadyState(ReadyState.EnuReadyState.Continu)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' A score of 100 is set only when both the saved name and the database version match.
@@ -321,11 +321,11 @@ Friend Class AU1x6116
             result.Message = My.Component.Resources.AuResources.HtmlWellDone
 
 
-        Catch vxpException As Editions.Common.Exceptions.WindowsApplicationException
+        Catch vxpException As TelbeFen.Common.Exceptions.WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "Test")
             Throw
         Catch vxpException As System.Exception
-            Dim vioBaseException As New Editions.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType().ToString, vxpException)
+            Dim vioBaseException As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType().ToString, vxpException)
 
             vioBaseException.ErrorNumber = enuExceptionNumber.AU1x6116_Test_Error
             Trace.TraceError("Error : " & vioBaseException.ToString)
@@ -336,7 +336,7 @@ Friend Class AU1x6116
 
         TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
 
-        Return New ReadyState(ReadyState.EnuReadyState.Continu)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
     End Function
 
 #End Region
@@ -351,13 +351,13 @@ Friend Class AU1x6116
             Dim vteCurReadyState As ReadyState
 
             vteCurReadyState = My.Component.TestComplete.CommonTasks()
-            If vteCurReadyState.ReadyState <> ReadyState.EnuReadyState.Continu Then
+            If vteCurReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' On WarningQuestion, files in the working folder are closed before the warning is
                 ' returned. If closing fails, its state is returned instead of the warning.
-                If vteCurReadyState.ReadyState = ReadyState.EnuReadyState.WarningQuestion Then
+                If vteCurReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
                     Dim vteCloseReadyState As ReadyState
                     vteCloseReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-                    If vteCloseReadyState.ReadyState <> ReadyState.EnuReadyState.Continu Then
+                    If vteCloseReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         ' Mandatory sentinel to before returning, decrement call stack 
                         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return vteCloseReadyState
@@ -378,7 +378,7 @@ Friend Class AU1x6116
 
             vteCurReadyState = My.Component.TestComplete.CloseOtherFiles()
             ' An early return here skips RestoreParamUser and the final cleanup.
-            If vteCurReadyState.ReadyState <> ReadyState.EnuReadyState.Continu Then
+            If vteCurReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' Mandatory sentinel to before returning, decrement call stack 
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return vteCurReadyState
@@ -388,7 +388,7 @@ Friend Class AU1x6116
             My.Component.TestComplete.RestoreParamUser(userParameters)
 
             vteCurReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-            If vteCurReadyState.ReadyState <> ReadyState.EnuReadyState.Continu Then
+            If vteCurReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' Mandatory sentinel to before returning, decrement call stack 
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return vteCurReadyState
@@ -396,11 +396,11 @@ Friend Class AU1x6116
 
             My.Component.TestComplete.finalTasks(Paths.WorkingFolder)
 
-        Catch vxpException As Editions.Common.Exceptions.WindowsApplicationException
+        Catch vxpException As TelbeFen.Common.Exceptions.WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
             Throw
         Catch vxpException As System.Exception
-            Dim vioBaseException As New Editions.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType().ToString, vxpException)
+            Dim vioBaseException As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType().ToString, vxpException)
 
             vioBaseException.ErrorNumber = enuExceptionNumber.AU1x6116_TestComplete_Error
             Trace.TraceError("Error : " & vioBaseException.ToString)
@@ -462,12 +462,12 @@ Friend Class AU1x6116
             End If
 
             TraceHelp.FinTrace("AU1x6116", "GetDatabase116", "Ok")
-            Return New ReadyState(ReadyState.EnuReadyState.Continu)
-        Catch vxpException As Editions.Common.Exceptions.WindowsApplicationException
+            Return New ReadyState(ReadyState.EnuReadyState.Ok)
+        Catch vxpException As TelbeFen.Common.Exceptions.WindowsApplicationException
             TraceHelp.FinTrace("AU1x6116", "GetDatabase116")
             Throw
         Catch vxpException As System.Exception
-            Dim vioBaseException As New Editions.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la fonction getDatabase116 du point 116", vxpException)
+            Dim vioBaseException As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la fonction getDatabase116 du point 116", vxpException)
 
             vioBaseException.ErrorNumber = enuExceptionNumber.AU1x6116_GetDatabase116
             Trace.TraceError("Error : " & vioBaseException.ToString)

@@ -40,11 +40,11 @@ Friend Class AU1x6201
 
         Try
             iobjReadyState = My.Component.PreInit.initAU(resources)
-            If iobjReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If iobjReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return iobjReadyState
             End If
             iobjReadyState = My.Component.PreInit.IsValidApplication()
-            If iobjReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If iobjReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return iobjReadyState
             End If
@@ -92,7 +92,7 @@ Friend Class AU1x6201
 
         Try
             iobjReadyState = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
-            If iobjReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If iobjReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
                 Return iobjReadyState
             End If
@@ -146,7 +146,7 @@ Friend Class AU1x6201
 
         Try
             iobjReadyState = My.Component.InitComplete.CommonTasks()
-            If iobjReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If iobjReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return iobjReadyState
             End If
@@ -158,7 +158,7 @@ Friend Class AU1x6201
                     True)
 
             iobjReadyState = My.Component.InitComplete.FinalTasks()
-            If iobjReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If iobjReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return iobjReadyState
             End If
@@ -186,7 +186,7 @@ Friend Class AU1x6201
 
         Try
             iobjReadyState = My.Component.PreTest.CommonTasks()
-            If iobjReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If iobjReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return iobjReadyState
             End If
@@ -196,13 +196,13 @@ Friend Class AU1x6201
             ' This check uses the same destination key as Init, so it confirms that the learner
             ' still has the working copy open.
             iobjReadyState = My.Component.PreTest.IsDatabaseOpened(Paths("File_DestinationName_1"), Paths)
-            If iobjReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If iobjReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return iobjReadyState
             End If
 
             iobjReadyState = My.Component.PreTest.IsInEditMode(False)
-            If iobjReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If iobjReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return iobjReadyState
             End If
@@ -211,14 +211,14 @@ Friend Class AU1x6201
             If Tools.Common.getObjectInCurrentDb(My.Component.Resources.AuResources.GetStringValue("var_tableCommandes_Name"), Microsoft.Office.Interop.Access.AcObjectType.acTable) IsNot Nothing Then
                 iobjReadyState = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("var_tableCommandes_Name"), _
                                                                 Microsoft.Office.Interop.Access.AcObjectType.acTable)
-                If iobjReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success Then
+                If iobjReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                     Return iobjReadyState
                 End If
             End If
 
             iobjReadyState = My.Component.PreTest.FinalTasks()
-            If iobjReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If iobjReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return iobjReadyState
             End If
@@ -264,7 +264,7 @@ Friend Class AU1x6201
                 ' A failed check is a grading result, not a run failure. The state is still
                 ' Success and only result.Message changes. Score is set only after every check
                 ' passes, so any early return leaves it at its default.
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             Dim iobjTable As Microsoft.Office.Interop.Access.Dao.TableDef = _
@@ -276,7 +276,7 @@ Friend Class AU1x6201
                 ' names present, the table holds those two fields and nothing else.
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             For Each objField As Microsoft.Office.Interop.Access.Dao.Field In iobjTable.Fields
@@ -290,7 +290,7 @@ Friend Class AU1x6201
                 Or listOfFieldNames.Contains(My.Component.Resources.AuResources.GetStringValue("var_FieldDateCom_Name").ToLower) = False Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_C")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             End If
 
@@ -314,7 +314,7 @@ Friend Class AU1x6201
                 ' one test on the key field, and the dbDate test is ORed with it.
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_D")
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_D")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             For Each objindex As Microsoft.Office.Interop.Access.Dao.Index In iobjTable.Indexes
@@ -329,7 +329,7 @@ Friend Class AU1x6201
             If indexCollection.Count <> 1 Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_E")
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_E")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             fields = CType(indexCollection(0).Fields, Microsoft.Office.Interop.Access.Dao.IndexFields)
@@ -338,7 +338,7 @@ Friend Class AU1x6201
             If fields.Count = 0 OrElse CType(fields.Item(0), Microsoft.Office.Interop.Access.Dao.Field).Name.ToLower() <> My.Component.Resources.AuResources.GetStringValue("var_FieldNumCom_Name").ToLower() Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_E")
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_E")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
         #End Region
 
@@ -360,7 +360,7 @@ Friend Class AU1x6201
 
         ' The "Ok" trace marks a full pass. Early returns trace the response key instead.
         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As Client.Plugin.Base.AssignedUnit.ReadyState
@@ -375,15 +375,15 @@ Friend Class AU1x6201
             ' are closed. Any state other than failure or Success returns at once and skips every
             ' restore step below.
             Select Case iobjReadyState.ReadyState
-                Case Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.failure
+                Case Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko
                     ' On failure, files in the working folder are closed before settings are
                     ' restored and the working file is closed.
                     iobjReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-                    If iobjReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success Then
+                    If iobjReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return iobjReadyState
                     End If
-                Case Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success
+                Case Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok
                 Case Else
                     Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                     Return iobjReadyState
@@ -397,7 +397,7 @@ Friend Class AU1x6201
             My.Component.TestComplete.CloseWorkingFile(Paths("File_DestinationName_1"), Paths)
 
             iobjReadyState = My.Component.TestComplete.CloseOtherFiles()
-            If iobjReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If iobjReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return iobjReadyState
             End If
@@ -407,7 +407,7 @@ Friend Class AU1x6201
             My.Component.TestComplete.RestoreParamUser(userParameters)
 
             iobjReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-            If iobjReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Success Then
+            If iobjReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return iobjReadyState
             End If

@@ -63,12 +63,12 @@ Friend Class AU1x6205 : Inherits AssignedUnitModel
             myReadyState = My.Component.PreInit.initAU(Resources)
             ' Each step's state is checked before the next step runs. The first non-Ready state is
             ' returned, and the base PreInit is not called.
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return myReadyState
             End If
 
             myReadyState = My.Component.PreInit.IsValidApplication()
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return myReadyState
             End If
@@ -107,7 +107,7 @@ Friend Class AU1x6205 : Inherits AssignedUnitModel
         Try
             Dim myreadystate As AssignedUnit.ReadyState
             myReadyState = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
                 Return myReadyState
             End If
@@ -163,7 +163,7 @@ Friend Class AU1x6205 : Inherits AssignedUnitModel
         Try
             Dim myreadystate As AssignedUnit.ReadyState
             myReadyState = My.Component.InitComplete.CommonTasks()
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return myReadyState
             End If
@@ -179,7 +179,7 @@ Friend Class AU1x6205 : Inherits AssignedUnitModel
             My.Component.ApplicationManager.Application.DoCmd.OpenTable(My.Component.Resources.AuResources.GetStringValue("var_tableCommandes_Name"), AcView.acViewDesign, AcOpenDataMode.acEdit)
 
             myReadyState = My.Component.InitComplete.FinalTasks()
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return myReadyState
             End If
@@ -209,7 +209,7 @@ Friend Class AU1x6205 : Inherits AssignedUnitModel
             Dim myreadystate As AssignedUnit.ReadyState
 
             myReadyState = My.Component.PreTest.CommonTasks()
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return myReadyState
             End If
@@ -221,50 +221,50 @@ Friend Class AU1x6205 : Inherits AssignedUnitModel
             ' active, not in edit mode, valid mode, unchanged fields. The first failure is
             ' returned and later checks are skipped.
             myReadyState = My.Component.PreTest.IsDatabaseOpened(Me.paths("File_DestinationName_1"), Me.paths)
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return myReadyState
             End If
 
 
             myReadyState = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("var_tableCommandes_Name"), AcObjectType.acTable)
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return myReadyState
             End If
 
             myReadyState = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("var_tableCommandes_Name"), AcObjectType.acTable)
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return myReadyState
             End If
 
             myReadyState = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("var_tableCommandes_Name"), AcObjectType.acTable)
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return myReadyState
             End If
 
             myReadyState = My.Component.PreTest.IsInEditMode(False)
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return myReadyState
             End If
 
             myReadyState = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("var_tableCommandes_Name"), AcObjectType.acTable)
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return myReadyState
             End If
 
             myReadyState = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("var_tableCommandes_Name"), initFieldTable)
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return myReadyState
             End If
 
             myReadyState = My.Component.PreTest.FinalTasks()
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return myReadyState
             End If
@@ -317,7 +317,7 @@ Friend Class AU1x6205 : Inherits AssignedUnitModel
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
                 ' A wrong answer still returns Ready. Score stays at the new Result's default, and
                 ' only the message tells which check failed.
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'Parcourir tout le champ
@@ -338,7 +338,7 @@ Friend Class AU1x6205 : Inherits AssignedUnitModel
                 'Renvoyer 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_A")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             ' The expected mask follows the user's locale LCID. When that LCID equals
             ' Var_Language_Code, the resource value supplies the same number.
@@ -362,7 +362,7 @@ Friend Class AU1x6205 : Inherits AssignedUnitModel
                 'Renvoyer 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'Renvoyer 1
@@ -385,7 +385,7 @@ Friend Class AU1x6205 : Inherits AssignedUnitModel
             loMyCultureInfo = Nothing
         End Try
         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
 #End Region
@@ -397,12 +397,12 @@ Friend Class AU1x6205 : Inherits AssignedUnitModel
         Try
             Dim myreadystate As AssignedUnit.ReadyState
             myReadyState = My.Component.TestComplete.CommonTasks()
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' A NotReady result still closes all files in the working folder before returning.
                 ' Other non-Ready states return at once.
-                If myReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.NotReady Then
+                If myReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     myReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
-                    If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                    If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return myReadyState
                     End If
@@ -419,7 +419,7 @@ Friend Class AU1x6205 : Inherits AssignedUnitModel
             My.Component.TestComplete.CloseWorkingFile(Me.Paths("File_DestinationName_1"), Me.paths)
 
             myReadyState = My.Component.TestComplete.CloseOtherFiles()
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return myReadyState
             End If
@@ -427,7 +427,7 @@ Friend Class AU1x6205 : Inherits AssignedUnitModel
             My.Component.TestComplete.RestoreParamUser(userParameters)
 
             myReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return myReadyState
             End If

@@ -47,12 +47,12 @@ Class AU1x6206
         Try
             ' On appélle la procedure standardisé de pré-initialisation de l'UA
             Dim res As AssignedUnit.ReadyState = My.Component.PreInit.initAU(Resources)
-            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return res
             End If
             ' On effectue un contrôle pour savoir si l'application est valide
             res = My.Component.PreInit.IsValidApplication()
-            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return res
             End If
@@ -93,7 +93,7 @@ Class AU1x6206
         Try
             ' On appel la procedure standardisé d'initialisation de l'UA
             Dim res As AssignedUnit.ReadyState = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
-            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return res
             End If
@@ -139,7 +139,7 @@ Class AU1x6206
         Try
             ' On appélle la procedure standardisé pour effectuer les tâches commune
             Dim res As AssignedUnit.ReadyState = My.Component.InitComplete.CommonTasks()
-            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return res
             End If
@@ -159,7 +159,7 @@ Class AU1x6206
 
             '------------------------------------------------------
             res = My.Component.InitComplete.FinalTasks()
-            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return res
             End If
@@ -182,7 +182,7 @@ Class AU1x6206
         TraceHelp.DebutTrace(Me.GetType.ToString, "PreTest")
         Try
             Dim rs As AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks()
-            If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rs
             End If
@@ -193,51 +193,51 @@ Class AU1x6206
             ' Each later check assumes the earlier ones passed and returns on the first
             ' failure.
             rs = My.Component.PreTest.IsDatabaseOpened(Me.Paths.Item("File_DestinationName_1"), Me.Paths)
-            If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rs
             End If
             ' On test si l'objet est présent
             rs = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("var_tableArticles_Name"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rs
             End If
             ' On test si l'objet est ouvert
             rs = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("var_tableArticles_Name"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rs
             End If
             ' Test si l'objet est ouvert en mode active
             rs = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("var_tableArticles_Name"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rs
             End If
             ' Test si on est pas dans un mode spécifique de création/modification Table/Query
             rs = My.Component.PreTest.IsInEditMode(False)
-            If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rs
             End If
             ' Test si le mode d'affichage de l'objet
             rs = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("var_tableArticles_Name"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rs
             End If
 
             ' On controle la présence des champs
             rs = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("var_tableArticles_Name"), InitFieldTable)
-            If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rs
             End If
             '-------------------------------------------------
             ' On effectue les tâches finales
             rs = My.Component.PreTest.FinalTasks()
-            If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rs
             End If
@@ -300,7 +300,7 @@ Class AU1x6206
             If _bContMessage1 = False Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' This by-name read is only reached when rowsourcetype was found in the scan
@@ -309,13 +309,13 @@ Class AU1x6206
             If codeCatField.Properties("rowsourcetype").Value.ToString.ToLower <> "value list" Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             If _bContMessage2 = False Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'Traitement des messages afin de les controler plus efficacement
@@ -345,7 +345,7 @@ Class AU1x6206
             If RowSource.Count <> listValue.Count Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'Vérification si les valeurs sont identiques dans les deux listes
@@ -363,7 +363,7 @@ Class AU1x6206
             If compareDB = False Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' An empty value means columncount was not among the field's properties, which is
@@ -371,7 +371,7 @@ Class AU1x6206
             If replacInformation.ToLower <> "" AndAlso replacInformation <> "1" Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Boolean DAO values stringify as True or False, so only an explicit True fails
@@ -379,7 +379,7 @@ Class AU1x6206
             If messageResponseListValue <> "" AndAlso messageResponseListValue.ToLower = "true" Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' The full score is reached only after every check above has passed. No partial
@@ -400,7 +400,7 @@ Class AU1x6206
             myCultureInfoLocale = Nothing
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
     '------------------------------------------------------------------------------------
     Public Overrides Function TestComplete() As AssignedUnit.ReadyState
@@ -408,12 +408,12 @@ Class AU1x6206
         TraceHelp.DebutTrace(Me.GetType.ToString, "TestComplete")
         Try
             Dim res As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks()
-            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' When the common tasks report None, files in the working folder are still
                 ' closed before returning. Any other non-Ready state returns at once.
                 If res.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     res = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
-                    If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                    If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return res
                     End If
@@ -431,7 +431,7 @@ Class AU1x6206
             My.Component.TestComplete.CloseWorkingFile(Me.Paths.Item("File_DestinationName_1"), Me.Paths)
             ' On procède a la fermeture des autre fichiers de travails
             res = My.Component.TestComplete.CloseOtherFiles()
-            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return res
             End If
@@ -439,7 +439,7 @@ Class AU1x6206
             My.Component.TestComplete.RestoreParamUser(savedUserParameters)
             'On ferme le fichier de stock.
             res = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
-            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return res
             End If

@@ -53,10 +53,10 @@ Friend Class AU1x6209
         Try
             'initialisation des ressources 
             Ready = My.Component.PreInit.initAU(Resources)
-            If Ready.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then Return Ready
+            If Ready.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return Ready
             ' Application validity is checked only once resources have initialised.
             Ready = My.Component.PreInit.IsValidApplication
-            If Ready.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Ready.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return Ready
             End If
@@ -97,7 +97,7 @@ Friend Class AU1x6209
 
             ' A resource or common-task failure is returned before any file is copied or opened.
             FN = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
-            If FN.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If FN.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return FN
             End If
@@ -116,7 +116,7 @@ Friend Class AU1x6209
             My.Component.ApplicationManager.Application.OpenCurrentDatabase(Me.Paths.item("File_DestinationName_1"), CType(False, Boolean))
 
             'finalisation
-            FN = My.Component.Init.FinalTasks
+            My.Component.Init.FinalTasks()
         Catch We As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
             Throw
@@ -144,7 +144,7 @@ Friend Class AU1x6209
             Dim FN As Base.AssignedUnit.ReadyState
             ' If the common tasks are not Ready, nothing is selected or recorded.
             FN = My.Component.InitComplete.CommonTasks()
-            If FN.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If FN.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return FN
             End If
@@ -154,9 +154,9 @@ Friend Class AU1x6209
             My.Component.ApplicationManager.Application.DoCmd.SelectObject(objecttype:=Microsoft.Office.Interop.Access.AcObjectType.acTable, objectname:=My.Component.Resources.AuResources.GetBaseStringValue("var_TableSelected"), InDatabaseWindow:=True)
 
             'récupérer la liste des champs indexés de la table
-            InitFieldTableCommandes = commonTools.getFields(My.Component.Resources.AuResources.GetStringValue(("var_tableCommandes_Name")), Common.paramField.name, True)
-            InitFieldTableClients = commonTools.getFields(My.Component.Resources.AuResources.GetStringValue(("var_tableClients_Name")), Common.paramField.name, True)
-            InitFieldTableLignesCommandes = commonTools.getFields(My.Component.Resources.AuResources.GetStringValue(("var_tableLignesCommandes_Name")), Common.paramField.name, True)
+            InitFieldTableCommandes = commonTools.getFields(My.Component.Resources.AuResources.GetStringValue(("var_tableCommandes_Name")), Tools.Common.paramField.name, True)
+            InitFieldTableClients = commonTools.getFields(My.Component.Resources.AuResources.GetStringValue(("var_tableClients_Name")), Tools.Common.paramField.name, True)
+            InitFieldTableLignesCommandes = commonTools.getFields(My.Component.Resources.AuResources.GetStringValue(("var_tableLignesCommandes_Name")), Tools.Common.paramField.name, True)
 
             ''récupérer la liste des index 
             Dim TableDefC As Microsoft.Office.Interop.Access.Dao.TableDef
@@ -172,7 +172,7 @@ Friend Class AU1x6209
             'Finalisation
             FN = My.Component.InitComplete.FinalTasks()
             ' A non-Ready final state is returned in place of the base InitComplete result.
-            If FN.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If FN.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return FN
             End If
@@ -201,7 +201,7 @@ Friend Class AU1x6209
         Try
             ' A non-Ready common-task state is returned before Access is activated.
             Ready = My.Component.PreTest.CommonTasks()
-            If Ready.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Ready.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return Ready
             End If
@@ -210,90 +210,90 @@ Friend Class AU1x6209
             ' The checks run in a fixed order: database open, tables present, edit mode, view
             ' mode, fields, then primary keys. The first state that is not Ready is returned as
             ' is, and later checks are skipped.
-            Ready = My.Component.PreTest.IsDatabaseOpened(My.Component.Resources.AuResources.GetStringValue(("File_DestinationName_1")), Me.Paths)
-            If Ready.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            Ready = My.Component.PreTest.IsDatabaseOpened(Me.Paths(("File_DestinationName_1")), Me.Paths)
+            If Ready.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return Ready
             End If
 
             ' définir les variables utiles pour le test
             Ready = My.Component.PreTest.IsObjectExist(My.Component.Resources.AuResources.GetStringValue(("var_tableCommandes_Name")), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If Ready.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Ready.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return Ready
             End If
             Ready = My.Component.PreTest.IsObjectExist(My.Component.Resources.AuResources.GetStringValue(("var_tableClients_Name")), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If Ready.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Ready.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return Ready
             End If
             Ready = My.Component.PreTest.IsObjectExist(My.Component.Resources.AuResources.GetStringValue(("var_tableLignesCommandes_Name")), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If Ready.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Ready.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return Ready
             End If
             ' Runs after the tables are known to exist and before each table's mode is checked.
             Ready = My.Component.PreTest.IsInEditMode(False)
-            If Ready.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Ready.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return Ready
             End If
             Ready = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue(("var_tableClients_Name")), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If Ready.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Ready.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return Ready
             End If
             Ready = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue(("var_tableCommandes_Name")), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If Ready.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Ready.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return Ready
             End If
             Ready = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue(("var_tableLignesCommandes_Name")), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If Ready.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Ready.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return Ready
             End If
             ' Compares each table's current field names with the list recorded in InitComplete.
             Ready = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue(("var_tableCommandes_Name")), InitFieldTableCommandes)
-            If Ready.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Ready.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return Ready
             End If
             Ready = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue(("var_tableClients_Name")), InitFieldTableClients)
-            If Ready.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Ready.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return Ready
             End If
             Ready = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue(("var_tableCommandes_Name")), InitFieldTableCommandes)
-            If Ready.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Ready.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return Ready
             End If
             Ready = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue(("var_tableLignesCommandes_Name")), InitFieldTableLignesCommandes)
-            If Ready.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Ready.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return Ready
             End If
             ' Compares each table's primary-key fields with the lists recorded in InitComplete.
             Ready = My.Component.PreTest.IsValidPrimaryKey(My.Component.Resources.AuResources.GetStringValue(("var_tableClients_Name")), ListClientsFieldIndexInit)
-            If Ready.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Ready.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return Ready
             End If
             Ready = My.Component.PreTest.IsValidPrimaryKey(My.Component.Resources.AuResources.GetStringValue(("var_tableCommandes_Name")), ListCommandesFieldIndexInit)
-            If Ready.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Ready.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return Ready
             End If
             Ready = My.Component.PreTest.IsValidPrimaryKey(My.Component.Resources.AuResources.GetStringValue(("var_tableLignesCommandes_Name")), ListLignesCommandesFieldIndexInit)
-            If Ready.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Ready.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return Ready
             End If
 
             ' finalisation 
             Ready = My.Component.PreTest.FinalTasks()
-            If Ready.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If Ready.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return Ready
             End If
@@ -330,12 +330,12 @@ Friend Class AU1x6209
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
                 ' Feedback branches still return Ready. Only the message differs, and the score is
                 ' not assigned.
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             ElseIf My.Component.ApplicationManager.Application.CurrentDb.Relations.Count > 4 Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_F")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_F")
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             Else
                 For Each Item As Microsoft.Office.Interop.Access.Dao.Relation In My.Component.ApplicationManager.Application.CurrentDb.Relations
@@ -357,12 +357,12 @@ Friend Class AU1x6209
             If etudiant Is Nothing Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             ElseIf etudiant1 Is Nothing Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             ElseIf (etudiant.Attributes <> 0) And (etudiant.Attributes <> Microsoft.Office.Interop.Access.Dao.RelationAttributeEnum.dbRelationUpdateCascade) And _
                 (etudiant.Attributes <> 0 And etudiant.Attributes <> Microsoft.Office.Interop.Access.Dao.RelationAttributeEnum.dbRelationUpdateCascade + Microsoft.Office.Interop.Access.Dao.RelationAttributeEnum.dbRelationDeleteCascade) And _
@@ -370,7 +370,7 @@ Friend Class AU1x6209
 
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_D")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             ElseIf (etudiant1.Attributes <> 0) And (etudiant1.Attributes <> Microsoft.Office.Interop.Access.Dao.RelationAttributeEnum.dbRelationUpdateCascade) And _
                  (etudiant1.Attributes <> 0 And etudiant1.Attributes <> Microsoft.Office.Interop.Access.Dao.RelationAttributeEnum.dbRelationUpdateCascade + Microsoft.Office.Interop.Access.Dao.RelationAttributeEnum.dbRelationDeleteCascade) And _
@@ -378,7 +378,7 @@ Friend Class AU1x6209
 
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_E")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_E")
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             End If
 
@@ -398,7 +398,7 @@ Friend Class AU1x6209
         End Try
         ' Reached only when both relationships exist and pass the attribute checks.
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
     Public Overrides Function TestComplete() As Base.AssignedUnit.ReadyState
         TraceHelp.DebutTrace(Me.GetType.ToString, "TestComplete")
@@ -408,13 +408,13 @@ Friend Class AU1x6209
 
 
             'selon lerésultat de la fonction
-            If etatTest.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If etatTest.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'si problème de pilotage en cours
-                If etatTest.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Don_t_Know Then
+                If etatTest.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim readyFermeture As Base.AssignedUnit.ReadyState
                     'on force la fermeture et les tâches communes pour ne pas propager l'erreur
                     readyFermeture = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
-                    If readyFermeture.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                    If readyFermeture.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return readyFermeture
                     End If
@@ -432,7 +432,7 @@ Friend Class AU1x6209
 
             ' fermeture des fichiers annexes
             etatTest = My.Component.TestComplete.CloseOtherFiles()
-            If etatTest.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If etatTest.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return etatTest
             End If
@@ -443,7 +443,7 @@ Friend Class AU1x6209
             ' Fermeturedes fichiers du dossier JalralorWorking 
             etatTest = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
             ' A failure while closing working-folder files stops TestComplete before finalTasks.
-            If etatTest.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If etatTest.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return etatTest
             End If

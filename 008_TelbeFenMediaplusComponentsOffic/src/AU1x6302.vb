@@ -52,7 +52,7 @@ Friend Class AU1x6302
     ''' <summary>
     ''' This is used only to empty the working folder in PreInit.
     ''' </summary>
-    Private common As Common = New Common
+    Private common As Tools.Common = New Tools.Common
 
     ''' <summary>
     ''' Attribut Guid de l'unité
@@ -162,7 +162,7 @@ Friend Class AU1x6302
 
         Try
 
-            Dim r = My.Component.Init.CommonTasks(Resources.AuResources)
+            Dim r = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
             If r.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
                 Return r
@@ -175,8 +175,8 @@ Friend Class AU1x6302
             'Déclaration du chemin de la destination du ou des fichiers
             PathFileCopy.DestinationFolder = Paths.WorkingFolder
 
-            FileInfos2 = New TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileInfos(Resources.AuResources.GetStringValue("File_SourceName_1"),
-                                                                                          Resources.AuResources.GetStringValue("File_DestinationName_1"))
+            FileInfos2 = New TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileInfos(My.Component.Resources.AuResources.GetStringValue("File_SourceName_1"),
+                                                                                          My.Component.Resources.AuResources.GetStringValue("File_DestinationName_1"))
             ' Only one file is copied. Its destination resource key is the same key later used
             ' with Paths to open, check and close the database, so both must name the same
             ' file.
@@ -237,7 +237,7 @@ Friend Class AU1x6302
             'Récupération du contexte Access
             'Puis ouverture de la table CD 
             ApplicationManager.Application.DoCmd.SelectObject(Microsoft.Office.Interop.Access.AcObjectType.acTable,
-                                                              Resources.AuResources.GetStringValue("Var_Table"),
+                                                              My.Component.Resources.AuResources.GetStringValue("Var_Table"),
                                                               True)
 
 
@@ -304,7 +304,7 @@ Friend Class AU1x6302
             End If
 
             'Vérifier que la TABLE CD existe
-            r = My.Component.PreTest.isObjectExist(Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
+            r = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
             ' This uses the same Var_Table key as InitComplete, so the check is on the table
             ' that was selected there.
             If r.ReadyState <> ReadyState.EnuReadyState.Ok Then
@@ -321,7 +321,7 @@ Friend Class AU1x6302
             End If
 
             'Vérifier au niveau de la TABLE CD 
-            r = My.Component.PreTest.IsValidMode(Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
+            r = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
             If r.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return r
@@ -377,7 +377,7 @@ Friend Class AU1x6302
             'DatabaseObjectDependencies
             If ApplicationManager.Application.CommandBars.GetPressedMso("DatabaseObjectDependencies") = False Then
                 'Alimentation du message et du score
-                result.Message = Resources.AuResources.GetStringValue("Html_Response_A")
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
                 'Fin de la méthode.
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_A")
                 ' Ok here means the test ran, not that the learner passed. The outcome is in
@@ -392,7 +392,7 @@ Friend Class AU1x6302
             ' pressed, i.e. the learner has the dependencies pane on. If it is not pressed,
             ' the method returns Ok with only the message set, so Score keeps the value of the
             ' new Result.
-            result.Message = Resources.AuResources.HtmlWellDone
+            result.Message = My.Component.Resources.AuResources.HtmlWellDone
 
 
         Catch ex As WindowsApplicationException
@@ -431,7 +431,7 @@ Friend Class AU1x6302
 
             Dim r = My.Component.TestComplete.CommonTasks()
             If r.ReadyState <> ReadyState.EnuReadyState.Ok Then
-                If r.ReadyState = ReadyState.EnuReadyState.Ko_User_Cancel Then
+                If r.ReadyState = ReadyState.EnuReadyState.Ko Then
                     ' On Ko_User_Cancel, files left in the working folder are still closed
                     ' before returning. If that close fails, its state is returned in place of
                     ' the cancel. Any other failure is returned at once with nothing closed or

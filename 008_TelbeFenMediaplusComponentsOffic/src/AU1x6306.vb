@@ -74,12 +74,12 @@ Friend Class AU1x6306
 
             'check if the application is running and get the database name
             state = My.Component.PreInit.initAU(Resources)
-            If (state.ReadyState <> ReadyState.EnuReadyState.Ready) Then Return state
+            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then Return state
 
             ' Stop here if the application is not valid, before the working folder is emptied or
             ' any settings are read.
             state = My.Component.PreInit.IsValidApplication()
-            If (state.ReadyState <> ReadyState.EnuReadyState.Ready) Then
+            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return state
             End If
@@ -125,7 +125,7 @@ Friend Class AU1x6306
 
             'Perform common tasks in init
             Dim state As ReadyState = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
-            If (state.ReadyState <> ReadyState.EnuReadyState.Ready) Then
+            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "Init")
                 Return state
             End If
@@ -176,7 +176,7 @@ Friend Class AU1x6306
 
             Dim state As ReadyState = My.Component.InitComplete.CommonTasks()
 
-            If (state.ReadyState <> ReadyState.EnuReadyState.Ready) Then
+            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "InitComplete")
                 Return state
             End If
@@ -209,7 +209,7 @@ Friend Class AU1x6306
             End With
 
             state = My.Component.InitComplete.FinalTasks()
-            If (state.ReadyState <> ReadyState.EnuReadyState.Ready) Then
+            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "InitComplete")
                 Return state
             End If
@@ -246,7 +246,7 @@ Friend Class AU1x6306
             '              - Pre Test Actions
 
             Dim state As ReadyState = My.Component.PreTest.CommonTasks()
-            If (state.ReadyState <> ReadyState.EnuReadyState.Ready) Then
+            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return state
             End If
@@ -256,49 +256,49 @@ Friend Class AU1x6306
 
             state = My.Component.PreTest.IsDatabaseOpened(Paths("File_DestinationName_1"), Paths)
 
-            If (state.ReadyState <> ReadyState.EnuReadyState.Ready) Then
+            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return state
             End If
 
             'check if "Commandes" table exists
             state = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_TableCommandes"), AcObjectType.acTable)
-            If (state.ReadyState <> ReadyState.EnuReadyState.Ready) Then
+            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return state
             End If
 
             'check if "clients" table exists
             state = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_TableClients"), AcObjectType.acTable)
-            If (state.ReadyState <> ReadyState.EnuReadyState.Ready) Then
+            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return state
             End If
 
             'check if "Form" form exists
             state = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Form"), AcObjectType.acForm)
-            If (state.ReadyState <> ReadyState.EnuReadyState.Ready) Then
+            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return state
             End If
 
             'check if "SubForm" Sub form exists
             state = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_SubForm"), AcObjectType.acForm)
-            If (state.ReadyState <> ReadyState.EnuReadyState.Ready) Then
+            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return state
             End If
 
             'check if "Form" form is opened
             state = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("Var_Form"), AcObjectType.acForm)
-            If (state.ReadyState <> ReadyState.EnuReadyState.Ready) Then
+            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return state
             End If
 
             'check if "Form" form is activated
             state = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("Var_Form"), AcObjectType.acForm)
-            If (state.ReadyState <> ReadyState.EnuReadyState.Ready) Then
+            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return state
             End If
@@ -306,21 +306,21 @@ Friend Class AU1x6306
             'Check if the Form's mode (record) is the right one
             state = My.Component.PreTest.IsInEditMode(False)
 
-            If (state.ReadyState <> ReadyState.EnuReadyState.Ready) Then
+            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return state
             End If
 
             'check if "Form" form mode (design or unsave mode) is the right one
             state = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Form"), AcObjectType.acForm)
-            If (state.ReadyState <> ReadyState.EnuReadyState.Ready) Then
+            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return state
             End If
 
             'check if "Commandes" table mode (design or unsave mode) is the right one
             state = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_TableCommandes"), AcObjectType.acTable)
-            If (state.ReadyState <> ReadyState.EnuReadyState.Ready) Then
+            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return state
             End If
@@ -328,7 +328,7 @@ Friend Class AU1x6306
             'check if "Clients" table mode (design or unsave mode) is the right one
             state = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_TableClients"), AcObjectType.acTable)
 
-            If (state.ReadyState <> ReadyState.EnuReadyState.Ready) Then
+            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return state
             End If
@@ -336,7 +336,7 @@ Friend Class AU1x6306
             'Check if ther "Form" form's source is the right one
             state = My.Component.PreTest.SourceFormOK(My.Component.Resources.AuResources.GetStringValue("Var_Form"), My.Component.Resources.AuResources.GetStringValue("Var_SourceForm"))
 
-            If (state.ReadyState <> ReadyState.EnuReadyState.Ready) Then
+            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return state
             End If
@@ -344,21 +344,21 @@ Friend Class AU1x6306
             'Check if the "SubForm" sub form's source is the right one
             state = SourceSubFormOK(My.Component.Resources.AuResources.GetStringValue("Var_Form"), My.Component.Resources.AuResources.GetStringValue("Var_SubForm"), My.Component.Resources.AuResources.GetStringValue("Var_SourceSubForm"))
 
-            If (state.ReadyState <> ReadyState.EnuReadyState.Ready) Then
+            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return state
             End If
 
             'Check if the "Commandes" table's fields are all valid
             state = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("Var_TableCommandes"), initFieldTable1)
-            If (state.ReadyState <> ReadyState.EnuReadyState.Ready) Then
+            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return state
             End If
 
             'Check if the "Clients" table's fields are all valid
             state = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("Var_TableClients"), initFieldTable2)
-            If (state.ReadyState <> ReadyState.EnuReadyState.Ready) Then
+            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return state
             End If
@@ -366,7 +366,7 @@ Friend Class AU1x6306
             'Check ther list of objects composing the 'Form' form
             state = ControlFormOK306(My.Component.Resources.AuResources.GetStringValue("Var_Form"), initControlForm)
 
-            If (state.ReadyState <> ReadyState.EnuReadyState.Ready) Then
+            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return state
             End If
@@ -374,7 +374,7 @@ Friend Class AU1x6306
             'Check ther list of objects composing the 'SubForm' sub form
             state = ControlSubFormOK(My.Component.Resources.AuResources.GetStringValue("Var_Form"), My.Component.Resources.AuResources.GetStringValue("Var_SubForm"), initControlSubForm)
 
-            If (state.ReadyState <> ReadyState.EnuReadyState.Ready) Then
+            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return state
             End If
@@ -382,7 +382,7 @@ Friend Class AU1x6306
             'perform final tasks (maximize the application window if the app was minimized)
             state = My.Component.PreTest.FinalTasks()
 
-            If (state.ReadyState <> ReadyState.EnuReadyState.Ready) Then
+            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return state
             End If
@@ -432,13 +432,13 @@ Friend Class AU1x6306
             If subFrm Is Nothing Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
                 TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_A")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             If subFrm.LinkChildFields <> My.Component.Resources.AuResources.GetStringValue("Var_FieldCode") Or subFrm.LinkChildFields <> My.Component.Resources.AuResources.GetStringValue("Var_FieldCode") Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_B")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' Score is set only on this path. The two earlier returns leave the Result created at
@@ -459,7 +459,7 @@ Friend Class AU1x6306
             subFrm = Nothing
         End Try
         TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Ok")
-        Return New ReadyState(ReadyState.EnuReadyState.Ready)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
     End Function
 
 
@@ -475,10 +475,10 @@ Friend Class AU1x6306
 
             ' On ReadyError, files in the working folder are still closed before the state is
             ' returned. Any other state that is not Ready is returned without cleanup.
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
-                If state.ReadyState = ReadyState.EnuReadyState.ReadyError Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                If state.ReadyState = ReadyState.EnuReadyState.Ko Then
                     state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-                    If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+                    If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                         Return state
                     End If
@@ -494,7 +494,7 @@ Friend Class AU1x6306
 
             'close other files
             state = My.Component.TestComplete.CloseOtherFiles()
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return state
             End If
@@ -506,7 +506,7 @@ Friend Class AU1x6306
             'close all database files opened in working folder
 
             state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return state
             End If
@@ -572,7 +572,7 @@ Friend Class AU1x6306
                 Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndStartAgain, msgcontent)
             Else
                 TraceHelp.FinTrace(Me.GetType().ToString, "ControlFormOK306", "Ok")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
         Catch ex As WindowsApplicationException
@@ -658,7 +658,7 @@ Friend Class AU1x6306
 
             TraceHelp.FinTrace(Me.GetType().ToString, "SourceSubFormOK", "Ok")
 
-            Return New ReadyState(ReadyState.EnuReadyState.Ready)
+            Return New ReadyState(ReadyState.EnuReadyState.Ok)
         Catch ex As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString, "SourceSubFormOK")
             Throw
@@ -774,7 +774,7 @@ Friend Class AU1x6306
                 Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndStartAgain, msgcontent)
             Else
                 TraceHelp.FinTrace(Me.GetType().ToString, "ControlSubFormOK", "Ok")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
         Catch ex As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString, "ControlSubFormOK")

@@ -77,12 +77,12 @@ Friend Class AU1x6307
 
 			'Initialisation de la classe
 			Dim lriResult As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.PreInit.initAU(Resources)
-			If lriResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.NikReadySet Then Return lriResult
+			If lriResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return lriResult
 
 			'Vérification de la version d'Access
 			lriResult = My.Component.PreInit.IsValidApplication
 
-			If lriResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.NikReadySet Then
+			If lriResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
 				Return lriResult
 			End If
@@ -130,7 +130,7 @@ Friend Class AU1x6307
 
 			'Tâches communes d'initialisation
 			Dim lriResult As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
-			If lriResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.NikReadySet Then
+			If lriResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString, "Init")
 				Return lriResult
 			End If
@@ -182,7 +182,7 @@ Friend Class AU1x6307
 		Try
 			'Tâches communes de l'InitComplete
 			Dim lriResult As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.InitComplete.CommonTasks
-			If lriResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.NikReadySet Then
+			If lriResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
 				Return lriResult
 			End If
@@ -212,7 +212,7 @@ Friend Class AU1x6307
 			'Tâches finales de l'InitComplete
 			lriResult = My.Component.InitComplete.FinalTasks()
 			' A non-ready state from FinalTasks is returned without calling MyBase.InitComplete.
-			If lriResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.NikReadySet Then
+			If lriResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
 				Return lriResult
 			End If
@@ -244,7 +244,7 @@ Friend Class AU1x6307
 		Try
 			'Tâches communes du PreTest
 			Dim lriResult As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks()
-			If lriResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.NikReadySet Then
+			If lriResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return lriResult
 			End If
@@ -252,64 +252,64 @@ Friend Class AU1x6307
 			' Access is brought forward before the active-object and view checks run.
 			My.Component.ApplicationManager.Activate()
 			lriResult = My.Component.PreTest.IsDatabaseOpened(Paths("File_DestinationName_1"), Paths)
-			If lriResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.NikReadySet Then
+			If lriResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return lriResult
 			End If
 
 			'Les objets existent
 			lriResult = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_TableCommandes"), AcObjectType.acTable)
-			If lriResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.NikReadySet Then
+			If lriResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return lriResult
 			End If
 
 			lriResult = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_TableClients"), AcObjectType.acTable)
-			If lriResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.NikReadySet Then
+			If lriResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return lriResult
 			End If
 
 			lriResult = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_SourceForm"), AcObjectType.acForm)
-			If lriResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.NikReadySet Then
+			If lriResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return lriResult
 			End If
 			lriResult = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_SourceSubForm1"), AcObjectType.acForm)
-			If lriResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.NikReadySet Then
+			If lriResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return lriResult
 			End If
 			lriResult = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_SourceSubForm2"), AcObjectType.acForm)
-			If lriResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.NikReadySet Then
+			If lriResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return lriResult
 			End If
 
 			'Formulaire ouvert
 			lriResult = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("Var_Form"), AcObjectType.acForm)
-			If lriResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.NikReadySet Then
+			If lriResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return lriResult
 			End If
 
 			'Le formulaire est bien le formulaire actif
 			lriResult = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("Var_Form"), AcObjectType.acForm)
-			If lriResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.NikReadySet Then
+			If lriResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return lriResult
 			End If
 
 			'On est dans une vue normale
 			lriResult = My.Component.PreTest.IsInEditMode(True)
-			If lriResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.NikReadySet Then
+			If lriResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return lriResult
 			End If
 
 			'On est dans la vue attendue
 			lriResult = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Form"), AcObjectType.acForm)
-			If lriResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.NikReadySet Then
+			If lriResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return lriResult
 			End If
@@ -318,19 +318,19 @@ Friend Class AU1x6307
 			lriResult = My.Component.PreTest.ControlFormOK(My.Component.Resources.AuResources.GetStringValue("Var_Form"), initControlForm)
 			' Compared against the lists taken in InitComplete. An empty list here means
 			' InitComplete did not record one.
-			If lriResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.NikReadySet Then
+			If lriResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return lriResult
 			End If
 
 			lriResult = My.Component.PreTest.ControlFormOK(My.Component.Resources.AuResources.GetStringValue("Var_Form"), My.Component.Resources.AuResources.GetStringValue("Var_SubForm1"), My.Component.Resources.AuResources.GetStringValue("Var_SourceSubForm1"), initControlSubForm1)
-			If lriResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.NikReadySet Then
+			If lriResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return lriResult
 			End If
 
 			lriResult = My.Component.PreTest.ControlFormOK(My.Component.Resources.AuResources.GetStringValue("Var_Form"), My.Component.Resources.AuResources.GetStringValue("Var_SubForm2"), My.Component.Resources.AuResources.GetStringValue("Var_SourceSubForm2"), initControlSubForm2)
-			If lriResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.NikReadySet Then
+			If lriResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return lriResult
 			End If
@@ -338,52 +338,52 @@ Friend Class AU1x6307
 			'Colonnes originales
 			lriResult = My.Component.PreTest.SourceFormOK(My.Component.Resources.AuResources.GetStringValue("Var_Form"), My.Component.Resources.AuResources.GetStringValue("Var_SourceForm"))
 			' Checks that the form and each subform are still bound to their original sources.
-			If lriResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.NikReadySet Then
+			If lriResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return lriResult
 			End If
 
 			lriResult = My.Component.PreTest.SourceFormOK(My.Component.Resources.AuResources.GetStringValue("Var_Form"), My.Component.Resources.AuResources.GetStringValue("Var_SubForm1"), My.Component.Resources.AuResources.GetStringValue("Var_SourceSubForm1"))
-			If lriResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.NikReadySet Then
+			If lriResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return lriResult
 			End If
 
 			lriResult = My.Component.PreTest.SourceFormOK(My.Component.Resources.AuResources.GetStringValue("Var_Form"), My.Component.Resources.AuResources.GetStringValue("Var_SubForm2"), My.Component.Resources.AuResources.GetStringValue("Var_SourceSubForm2"))
-			If lriResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.NikReadySet Then
+			If lriResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return lriResult
 			End If
 
 			'champs tables identiques
 			lriResult = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("Var_TableCommandes"), initFieldTableCommandes)
-			If lriResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.NikReadySet Then
+			If lriResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return lriResult
 			End If
 
 			lriResult = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("Var_TableClients"), initFieldTableClients)
-			If lriResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.NikReadySet Then
+			If lriResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return lriResult
 			End If
 
 			lriResult = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("Var_TableLignesCommandes"), initFieldTableLignesCommandes)
-			If lriResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.NikReadySet Then
+			If lriResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return lriResult
 			End If
 
 			' The query must still hold the SQL saved in InitComplete.
 			lriResult = My.Component.PreTest.SQLQueryOK(My.Component.Resources.AuResources.GetStringValue("Var_QueryAdressesClients"), SqlInitString)
-			If lriResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.NikReadySet Then
+			If lriResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return lriResult
 			End If
 
 			'Tâches finale du PreTest
 			lriResult = My.Component.PreTest.FinalTasks()
-			If lriResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.NikReadySet Then
+			If lriResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return lriResult
 			End If
@@ -421,7 +421,7 @@ Friend Class AU1x6307
 			If rec.RecordCount = 0 Or recLigneCommande.RecordCount = 0 Then
 				result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
 				TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-				Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.NikReadySet)
+				Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 			End If
 
 			' Resource keys Var_Field1_Name to Var_Field4_Name belong to the order table, and keys
@@ -433,7 +433,7 @@ Friend Class AU1x6307
 				If IsDBNull(rec.Fields(My.Component.Resources.AuResources.GetStringValue("Var_Field" & i & "_Name")).Value) Then
 					result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
 					TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-					Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.NikReadySet)
+					Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 				End If
 			Next
 
@@ -441,7 +441,7 @@ Friend Class AU1x6307
 				If IsDBNull(recLigneCommande.Fields(My.Component.Resources.AuResources.GetStringValue("Var_Field" & j & "_Name")).Value) Then
 					result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
 					TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-					Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.NikReadySet)
+					Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 				End If
 			Next
 
@@ -460,7 +460,7 @@ Friend Class AU1x6307
 				' not set on this path.
 				result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
 				TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-				Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.NikReadySet)
+				Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 			End If
 			' There is no partial credit: Score is set only when every check passes.
 			result.Score = 100
@@ -482,7 +482,7 @@ Friend Class AU1x6307
 		End Try
 
 		TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-		Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.NikReadySet)
+		Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 	End Function 'Test
 	'*******************************************************************************************************************
 	Public Overrides Function TestComplete() As Client.Plugin.Base.AssignedUnit.ReadyState
@@ -491,14 +491,14 @@ Friend Class AU1x6307
 		Try
 			'Tâches communes
 			Dim lriResult As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks()
-			If lriResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.NikReadySet Then
+			If lriResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				' On NotReady, the working folder's files are closed first. In every case where
 				' CommonTasks is not NikReadySet, the method returns at this point and the restore
 				' steps below do not run in this call.
-				If lriResult.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.NotReady Then	'CloseAllFilesInJalralorFolders
+				If lriResult.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then	'CloseAllFilesInJalralorFolders
 
 					lriResult = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-					If lriResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.NikReadySet Then
+					If lriResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 						TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
 						Return lriResult
 					End If
@@ -516,7 +516,7 @@ Friend Class AU1x6307
 
 			' A non-ready state here skips RestoreParamUser and the final folder cleanup.
 			lriResult = My.Component.TestComplete.CloseOtherFiles()
-			If lriResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.NikReadySet Then
+			If lriResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
 				Return lriResult
 			End If
@@ -527,7 +527,7 @@ Friend Class AU1x6307
 
 			'Vérifie le dossier Jalralor au cas où un reste d'un entrainement précédent y serait resté
 			lriResult = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-			If lriResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.NikReadySet Then
+			If lriResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
 				Return lriResult
 			End If

@@ -93,12 +93,12 @@ Friend Class AU1x6401
             ' returned as is. The folder, registry and user settings below are then left
             ' untouched.
             Dim myReadyState As AssignedUnit.ReadyState = My.Component.PreInit.initAU(Me.Resources)
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return myReadyState
             End If
 
             myReadyState = My.Component.PreInit.IsValidApplication()
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return myReadyState
             End If
@@ -147,7 +147,7 @@ Friend Class AU1x6401
             Dim myReadyState As AssignedUnit.ReadyState
             ' On a non-Ready state the copy and the opening of the database are skipped.
             myReadyState = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return myReadyState
             End If
@@ -197,7 +197,7 @@ Friend Class AU1x6401
         Try
             Dim myReadyState As AssignedUnit.ReadyState
             myReadyState = My.Component.InitComplete.CommonTasks()
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return myReadyState
             End If
@@ -214,7 +214,7 @@ Friend Class AU1x6401
             ' FinalTasks can still refuse after the form has been opened and the baseline
             ' read.
             myReadyState = My.Component.InitComplete.FinalTasks()
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return myReadyState
             End If
@@ -248,7 +248,7 @@ Friend Class AU1x6401
             Dim myReadyState As AssignedUnit.ReadyState
 
             myReadyState = My.Component.PreTest.CommonTasks()
-            If (myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
@@ -260,71 +260,71 @@ Friend Class AU1x6401
             ' database open, table and form exist, form opened and active, edit mode, then
             ' form and table views.
             myReadyState = My.Component.PreTest.IsDatabaseOpened(Paths.Item("File_DestinationName_1"), Paths)
-            If (myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
 
             myReadyState = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If (myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
 
             myReadyState = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Form"), Microsoft.Office.Interop.Access.AcObjectType.acForm)
-            If (myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
 
             myReadyState = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("Var_Form"), Microsoft.Office.Interop.Access.AcObjectType.acForm)
-            If (myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
 
             myReadyState = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("Var_Form"), Microsoft.Office.Interop.Access.AcObjectType.acForm)
-            If (myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
 
             'INFOS Test si on est bien en mode création
             myReadyState = My.Component.PreTest.IsInEditMode(False)
-            If (myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
 
             myReadyState = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Form"), Microsoft.Office.Interop.Access.AcObjectType.acForm)
-            If (myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
 
             'INFOS test si on est bien en mode table
             myReadyState = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If (myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
 
             'CONSULTANT text du label doit =  "" vide 
             myReadyState = My.Component.PreTest.SourceFormOK(My.Component.Resources.AuResources.GetStringValue("Var_Form"), My.Component.Resources.AuResources.GetStringValue("Var_Table"))
-            If (myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
 
             'CONSULTANT le nombre de champs de la table doit rester le même
             myReadyState = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("Var_Table"), initFieldTable)
-            If (myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
 
             myReadyState = My.Component.PreTest.FinalTasks()
-            If (myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
@@ -369,14 +369,14 @@ Friend Class AU1x6401
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
                 ' A wrong answer still returns Ready. The outcome is carried only by the
                 ' message, and Score is not assigned on this path.
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'CONSULTANT on vérifie le nom du champ attaché à la zone de texte
             If DirectCast(myForm.Controls(My.Component.Resources.AuResources.GetStringValue("Var_FieldName")), Microsoft.Office.Interop.Access.TextBox).ControlSource.ToLower <> My.Component.Resources.AuResources.GetStringValue("Var_FieldName").ToLower Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
 
@@ -399,7 +399,7 @@ Friend Class AU1x6401
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     ''' <summary>
@@ -420,13 +420,13 @@ Friend Class AU1x6401
             ' working folder and then carrying on. Ready carries on. Any other state aborts
             ' TestComplete before anything is restored.
             Select Case myReadyState.ReadyState
-                Case AssignedUnit.ReadyState.EnuReadyState.NotReady
+                Case AssignedUnit.ReadyState.EnuReadyState.Ko
                     myReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-                    If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                    If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return myReadyState
                     End If
-                Case AssignedUnit.ReadyState.EnuReadyState.Ready
+                Case AssignedUnit.ReadyState.EnuReadyState.Ok
                 Case Else
                     TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                     Return myReadyState
@@ -440,7 +440,7 @@ Friend Class AU1x6401
             ' Any other files still open must close cleanly before the user's parameters are
             ' put back.
             myReadyState = My.Component.TestComplete.CloseOtherFiles()
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return myReadyState
             End If
@@ -451,7 +451,7 @@ Friend Class AU1x6401
             ' and only then cleaned by finalTasks. A non-Ready state stops here and skips
             ' finalTasks.
             myReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return myReadyState
             End If

@@ -67,12 +67,12 @@ Friend Class AU1x6402
             ' A failure here returns straight away, before the application check and before
             ' any folder or parameter is touched.
             Dim state As ReadyState = My.Component.PreInit.initAU(Me.Resources)
-            If state.ReadyState <> ReadyState.EnuReadyState.Succeeded Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return state
             End If
 
             state = My.Component.PreInit.IsValidApplication()
-            If state.ReadyState <> ReadyState.EnuReadyState.Succeeded Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return state
             End If
@@ -116,7 +116,7 @@ Friend Class AU1x6402
 
         Try
             Dim state As ReadyState = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
-            If state.ReadyState <> ReadyState.EnuReadyState.Succeeded Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "Init")
                 Return state
             End If
@@ -162,7 +162,7 @@ Friend Class AU1x6402
         Dim myform As Microsoft.Office.Interop.Access.Form = Nothing
         Try
             Dim state As ReadyState = My.Component.InitComplete.CommonTasks()
-            If state.ReadyState <> ReadyState.EnuReadyState.Succeeded Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "InitComplete")
                 Return state
             End If
@@ -195,7 +195,7 @@ Friend Class AU1x6402
 
             ' The base InitComplete runs only if FinalTasks also succeeds.
             state = My.Component.InitComplete.FinalTasks()
-            If state.ReadyState <> ReadyState.EnuReadyState.Succeeded Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "InitComplete")
                 Return state
             End If
@@ -226,7 +226,7 @@ Friend Class AU1x6402
         TraceHelp.DebutTrace(Me.GetType.ToString(), "PreTest")
         Try
             Dim state As ReadyState = My.Component.PreTest.CommonTasks()
-            If state.ReadyState <> ReadyState.EnuReadyState.Succeeded Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return state
             End If
@@ -236,70 +236,70 @@ Friend Class AU1x6402
             My.Component.ApplicationManager.Activate() 'Lance l'application
 
             state = My.Component.PreTest.IsDatabaseOpened(Me.Paths("File_DestinationName_1"), Me.Paths) 'Ouvre la base de données
-            If state.ReadyState <> ReadyState.EnuReadyState.Succeeded Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return state
             End If
 
             state = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable) 'La base contient-elle la table attendue ?
-            If state.ReadyState <> ReadyState.EnuReadyState.Succeeded Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return state
             End If
 
             state = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Form"), Microsoft.Office.Interop.Access.AcObjectType.acForm) 'La base contient-elle le formulaire attendu ?
-            If state.ReadyState <> ReadyState.EnuReadyState.Succeeded Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return state
             End If
 
             state = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("Var_Form"), Microsoft.Office.Interop.Access.AcObjectType.acForm) 'Le formulaire est-il ouvert ?
-            If state.ReadyState <> ReadyState.EnuReadyState.Succeeded Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return state
             End If
 
             state = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("Var_Form"), Microsoft.Office.Interop.Access.AcObjectType.acForm) 'Le formulaire est-il activé ?
-            If state.ReadyState <> ReadyState.EnuReadyState.Succeeded Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return state
             End If
 
             ' Passing False: this gate checks whether a record is still being edited.
             state = My.Component.PreTest.IsInEditMode(False) 'Test s'il y a un enregistrement en cours
-            If state.ReadyState <> ReadyState.EnuReadyState.Succeeded Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return state
             End If
 
             state = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Form"), Microsoft.Office.Interop.Access.AcObjectType.acForm) 'Le formulaire est-il dans la bonne vue ?
-            If state.ReadyState <> ReadyState.EnuReadyState.Succeeded Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return state
             End If
 
             state = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable) 'La table est-elle dans la bonne vue ?
-            If state.ReadyState <> ReadyState.EnuReadyState.Succeeded Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return state
             End If
 
             'teste si le formulaire possede l'enregistreur associe à la table 
             state = My.Component.PreTest.SourceFormOK(My.Component.Resources.AuResources.GetStringValue("Var_Form"), My.Component.Resources.AuResources.GetStringValue("Var_Table"))
-            If state.ReadyState <> ReadyState.EnuReadyState.Succeeded Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return state
             End If
 
             'teste la structure de la table
             state = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("Var_Table"), initFieldTable)
-            If state.ReadyState <> ReadyState.EnuReadyState.Succeeded Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return state
             End If
 
             state = My.Component.PreTest.FinalTasks()
-            If state.ReadyState <> ReadyState.EnuReadyState.Succeeded Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return state
             End If
@@ -345,7 +345,7 @@ Friend Class AU1x6402
                 If (CType(myform.Controls.Item(My.Component.Resources.AuResources.GetStringValue("Var_LabelName")), Microsoft.Office.Interop.Access.Label).Tag = "JALRALOR") Then
                     result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
                     TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_A")
-                    Return New ReadyState(ReadyState.EnuReadyState.Succeeded)
+                    Return New ReadyState(ReadyState.EnuReadyState.Ok)
                 End If
             End If
 
@@ -354,14 +354,14 @@ Friend Class AU1x6402
             If Not (formTools.FindControlName(myform, My.Component.Resources.AuResources.GetStringValue("Var_FieldName"))) Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_B")
-                Return New ReadyState(ReadyState.EnuReadyState.Succeeded)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             Else
                 ' Every control on the form counts, not only fields. For example, 13 controls
                 ' gives Response_B, while 14 passes this check.
                 If myform.Controls.Count < 14 Then
                     result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                     TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_B")
-                    Return New ReadyState(ReadyState.EnuReadyState.Succeeded)
+                    Return New ReadyState(ReadyState.EnuReadyState.Ok)
                 End If
             End If
 
@@ -385,7 +385,7 @@ Friend Class AU1x6402
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Ok")
-        Return New ReadyState(ReadyState.EnuReadyState.Succeeded)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -399,13 +399,13 @@ Friend Class AU1x6402
 
         Try
             Dim state As ReadyState = My.Component.TestComplete.CommonTasks()
-            If state.ReadyState <> ReadyState.EnuReadyState.Succeeded Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' Only the Failed state closes the working folder's files first, and a failure
                 ' of that close is returned instead of the original state. Any other state
                 ' that is not Succeeded is returned without closing.
-                If state.ReadyState = ReadyState.EnuReadyState.Failed Then
+                If state.ReadyState = ReadyState.EnuReadyState.Ko Then
                     Dim closeState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
-                    If closeState.ReadyState <> ReadyState.EnuReadyState.Succeeded Then
+                    If closeState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                         Return closeState
                     End If
@@ -425,7 +425,7 @@ Friend Class AU1x6402
             state = My.Component.TestComplete.CloseOtherFiles()
             ' A failure here returns before the user settings are restored and before the
             ' JALRALOR folder files are closed.
-            If state.ReadyState <> ReadyState.EnuReadyState.Succeeded Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return state
             End If
@@ -435,7 +435,7 @@ Friend Class AU1x6402
 
             'fermeture des fichiers présent dans les répertoires JALRALOR
             state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
-            If state.ReadyState <> ReadyState.EnuReadyState.Succeeded Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return state
             End If

@@ -21,7 +21,7 @@ Friend Class AU1x6404
     ''' settings.
     ''' </summary>
     Private userParameters As UserParameters
-    Private common As Common
+    Private common As Tools.Common
     Private dialogbox As DialogBox
     ''' <summary>
     ''' Field names of the table, taken in InitComplete before the learner works. PreTest passes
@@ -43,7 +43,7 @@ Friend Class AU1x6404
         MyBase.New()
 
         userParameters = New UserParameters
-        common = New Common
+        common = New Tools.Common
         dialogbox = New DialogBox
         initFieldTable = New MyListOfString
 
@@ -548,7 +548,7 @@ Friend Class AU1x6404
             ' When CommonTasks reports Error, files left open in the working folder are closed
             ' before the state is returned. Any other non-Ok state is returned as it is.
             If Not state.ReadyState = Assignedunit.ReadyState.EnuReadyState.Ok Then
-                If state.ReadyState = Assignedunit.ReadyState.EnuReadyState.Error Then
+                If state.ReadyState = Assignedunit.ReadyState.EnuReadyState.Ko Then
                     state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
                     If Not state.ReadyState = Assignedunit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
@@ -617,7 +617,7 @@ Friend Class AU1x6404
         Dim i As Integer
         Dim nboptionGroup As Integer = 0
         ' A local Common separate from the class member, released in Finally.
-        Dim common As New Common
+        Dim common As New Tools.Common
 
         Try
             TraceHelp.DebutTrace(Me.GetType.ToString, "countOptionGroup")

@@ -28,7 +28,7 @@ Friend Class AU1x6405
     ''' saved settings from PreInit to TestComplete.
     ''' </summary>
     Private userParams As New UserParameters
-    Private commonTools As New Common
+    Private commonTools As New Tools.Common
     Private dialogBoxTools As New DialogBox
     Private initFieldTable As New MyListOfString
 #End Region
@@ -65,13 +65,13 @@ Friend Class AU1x6405
             'On initialise les ressources
             Dim state As AssignedUnit.ReadyState
             state = My.Component.PreInit.initAU(Resources)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return state 'RETURN
             End If
 
             'on vérifie que l'application cible est valide
             state = My.Component.PreInit.IsValidApplication()
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return state
             End If
@@ -123,7 +123,7 @@ Friend Class AU1x6405
         Try
             ' Common
             state = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return state
             End If
@@ -177,7 +177,7 @@ Friend Class AU1x6405
             ' Common
             Dim state As AssignedUnit.ReadyState
             state = My.Component.InitComplete.CommonTasks()
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return state
             End If
@@ -187,11 +187,11 @@ Friend Class AU1x6405
             My.Component.ApplicationManager.Application.DoCmd.OpenReport(CType(My.Component.Resources.AuResources, Plugin.Base.V1.ResourceManager).GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcView.acViewDesign, , , Microsoft.Office.Interop.Access.AcWindowMode.acWindowNormal)
 
             ' used to find the fields added to the table
-            initFieldTable = commonTools.getFields(CType(My.Component.Resources.AuResources, Plugin.Base.V1.ResourceManager).GetStringValue("Var_Table"), Common.paramField.name, True)
+            initFieldTable = commonTools.getFields(CType(My.Component.Resources.AuResources, Plugin.Base.V1.ResourceManager).GetStringValue("Var_Table"), Tools.Common.paramField.name, True)
 
             ' CommonTasks
             state = My.Component.InitComplete.FinalTasks()
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return state
             End If
@@ -223,7 +223,7 @@ Friend Class AU1x6405
             ' Each check returns the first state that is not Ready. The learner therefore sees the
             ' message of the earliest failing check, so their order decides which message wins.
             state = My.Component.PreTest.CommonTasks()
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state 'RETURN
             End If
@@ -234,89 +234,89 @@ Friend Class AU1x6405
 
             ' Teste si la BDD est ouverte
             state = My.Component.PreTest.IsDatabaseOpened(Paths.Item("File_DestinationName_1"), Paths)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state 'RETURN
             End If
 
             ' est ce que la table existe
             state = My.Component.PreTest.isObjectExist(CType(My.Component.Resources.AuResources, Plugin.Base.V1.ResourceManager).GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state 'RETURN
             End If
             ' est ce que le report existe
             state = My.Component.PreTest.isObjectExist(CType(My.Component.Resources.AuResources, Plugin.Base.V1.ResourceManager).GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcObjectType.acReport)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state 'RETURN
             End If
 
             ' le report  est ouvert 
             state = My.Component.PreTest.isObjectOpened(CType(My.Component.Resources.AuResources, Plugin.Base.V1.ResourceManager).GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcObjectType.acReport)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state 'RETURN
             End If
 
             ' le report est activé 
             state = My.Component.PreTest.isObjectActivated(CType(My.Component.Resources.AuResources, Plugin.Base.V1.ResourceManager).GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcObjectType.acReport)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state 'RETURN
             End If
 
             ' le report est en mode création
             state = My.Component.PreTest.IsInEditMode(False)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state 'RETURN
             End If
 
             ' Est-ce que le mode de la table est valide
             state = My.Component.PreTest.IsValidMode(CType(My.Component.Resources.AuResources, Plugin.Base.V1.ResourceManager).GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state 'RETURN
             End If
 
             ' Est-ce que le mode du report est valide
             state = My.Component.PreTest.IsValidMode(CType(My.Component.Resources.AuResources, Plugin.Base.V1.ResourceManager).GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcObjectType.acReport)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state 'RETURN
             End If
 
             state = My.Component.PreTest.SourceReportOK(CType(My.Component.Resources.AuResources, Plugin.Base.V1.ResourceManager).GetStringValue("Var_Report"), CType(My.Component.Resources.AuResources, Plugin.Base.V1.ResourceManager).GetStringValue("Var_Table"))
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state 'RETURN
             End If
 
             ' on verifie que l'utilisateur n'a pas rajouté des sections
             state = My.Component.PreTest.countSectionsReportOK(CType(My.Component.Resources.AuResources, Plugin.Base.V1.ResourceManager).GetStringValue("Var_Report"), 7)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state 'RETURN
             End If
 
             ' On verifie que le footer existe toujours
             state = My.Component.PreTest.isSectionReportExist(CType(My.Component.Resources.AuResources, Plugin.Base.V1.ResourceManager).GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcSection.acFooter)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state 'RETURN
             End If
 
             ' Verifie que les champs de la table existent toujours
             state = My.Component.PreTest.FieldTableOK(CType(My.Component.Resources.AuResources, Plugin.Base.V1.ResourceManager).GetStringValue("Var_Table"), initFieldTable)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state 'RETURN
             End If
 
             ' The common final checks run only after every check for this step has passed.
             state = My.Component.PreTest.FinalTasks()
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state 'RETURN
             End If
@@ -378,7 +378,7 @@ Friend Class AU1x6405
             If trouveTextBox Then
                 result.Message = CType(My.Component.Resources.AuResources, Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' An empty header never enters the loop, so it ends here with Html_Response_A. In this
@@ -387,7 +387,7 @@ Friend Class AU1x6405
             If trouveTexte = False Then
                 result.Message = CType(My.Component.Resources.AuResources, Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_A")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' WellDone
@@ -409,7 +409,7 @@ Friend Class AU1x6405
             report = Nothing
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -427,11 +427,11 @@ Friend Class AU1x6405
             ' Files in the working folder are closed only for ErreurFonctionnelle. Any other state
             ' that is not Ready returns with the files left as they are. If closing fails,
             ' closeState is returned in place of the original state.
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' si code erreur, on ferme tous les fichiers
-                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.ErreurFonctionnelle Then
+                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim closeState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-                    If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                    If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return closeState
                     End If
@@ -448,7 +448,7 @@ Friend Class AU1x6405
 
             ' Common
             state = My.Component.TestComplete.CloseOtherFiles()
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return state
             End If
@@ -459,7 +459,7 @@ Friend Class AU1x6405
 
             ' Common
             state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return state
             End If

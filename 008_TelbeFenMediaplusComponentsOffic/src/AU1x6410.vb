@@ -70,14 +70,14 @@ Friend Class AU1x6410
         Try
             ' Initialisation des ressources de l'unité attribuée
             Dim myReturn As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
-            myReturn = Editions.Mediaplus.Components.Office.V2013.Access.My.Component.PreInit.initAU(Resources)
-            If myReturn.ReadyState <> ReadyState.EnuReadyState.[True] Then
+            myReturn = TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.PreInit.initAU(Resources)
+            If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return myReturn
             End If
 
             ' Vérification que le bon logiciel iOffice est sélectionné.
-            myReturn = Editions.Mediaplus.Components.Office.V2013.Access.My.Component.PreInit.IsValidApplication
-            If myReturn.ReadyState <> ReadyState.EnuReadyState.[True] Then
+            myReturn = TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.PreInit.IsValidApplication
+            If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return myReturn
             End If
@@ -88,13 +88,13 @@ Friend Class AU1x6410
             ' Settings are saved into userParameters before CommonTasks and FinalTasks run.
             ' TestComplete restores them from this same instance, so it must not be replaced
             ' between phases.
-            Editions.Mediaplus.Components.Office.V2013.Access.My.Component.PreInit.SaveRegistryValues(userParameters)
+            TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.PreInit.SaveRegistryValues(userParameters)
 
-            Editions.Mediaplus.Components.Office.V2013.Access.My.Component.PreInit.CommonTasks()
+            TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.PreInit.CommonTasks()
 
-            Editions.Mediaplus.Components.Office.V2013.Access.My.Component.PreInit.SaveParamUser(userParameters)
+            TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.PreInit.SaveParamUser(userParameters)
 
-            Editions.Mediaplus.Components.Office.V2013.Access.My.Component.PreInit.FinalTasks(userParameters)
+            TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.PreInit.FinalTasks(userParameters)
 
         Catch exc1 As TelbeFen.Common.Exceptions.WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
@@ -121,8 +121,8 @@ Friend Class AU1x6410
         Try
             ' Initialisation des ressources de l'unité attribuée
             Dim myReturn As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
-            myReturn = Editions.Mediaplus.Components.Office.V2013.Access.My.Component.Init.CommonTasks(Editions.Mediaplus.Components.Office.V2013.Access.My.Component.Resources.AuResources)
-            If myReturn.ReadyState <> ReadyState.EnuReadyState.[True] Then
+            myReturn = TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.Init.CommonTasks(TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.Resources.AuResources)
+            If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
                 Return myReturn
             End If
@@ -131,7 +131,7 @@ Friend Class AU1x6410
             sourceFolder = New FolderInfos()
             sourceFolder.SourceFolder = Me.Paths.SourceFilePath
             sourceFolder.DestinationFolder = Me.Paths.WorkingFolder
-            fileInfos = New FileInfos(Editions.Mediaplus.Components.Office.V2013.Access.My.Component.Resources.AuResources.GetStringValue("File_SourceName_1"), Editions.Mediaplus.Components.Office.V2013.Access.My.Component.Resources.AuResources.GetStringValue("File_DestinationName_1"))
+            fileInfos = New FileInfos(TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("File_SourceName_1"), TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("File_DestinationName_1"))
             sourceFolder.FileInfosList.Add(fileInfos)
             ' The destination name comes from the "File_DestinationName_1" resource. Init,
             ' PreTest and TestComplete all look up the working file with the same key through
@@ -139,9 +139,9 @@ Friend Class AU1x6410
             FileSystem.FileCopy(sourceFolder, False)
 
             'Activation de la database
-            Editions.Mediaplus.Components.Office.V2013.Access.My.Component.ApplicationManager.Application.OpenCurrentDatabase(Paths.Item("File_DestinationName_1"), False, "")
+            TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.ApplicationManager.Application.OpenCurrentDatabase(Paths.Item("File_DestinationName_1"), False, "")
 
-            Editions.Mediaplus.Components.Office.V2013.Access.My.Component.Init.FinalTasks()
+            TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.Init.FinalTasks()
         Catch excbase As TelbeFen.Common.Exceptions.WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
             Throw
@@ -167,22 +167,22 @@ Friend Class AU1x6410
 
         Try
             Dim myReturn As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
-            myReturn = Editions.Mediaplus.Components.Office.V2013.Access.My.Component.InitComplete.CommonTasks
-            If myReturn.ReadyState <> ReadyState.EnuReadyState.[True] Then
+            myReturn = TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.InitComplete.CommonTasks
+            If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return myReturn
             End If
 
             'Enregistrement du contenu du table cible "cible" dans un objet "initFieldTable"
             'et fermeture de la table.
-            Editions.Mediaplus.Components.Office.V2013.Access.My.Component.ApplicationManager.Application.DoCmd.SelectObject(AcObjectType.acForm, Editions.Mediaplus.Components.Office.V2013.Access.My.Component.Resources.AuResources.GetStringValue("Var_Form"), True)
-            Editions.Mediaplus.Components.Office.V2013.Access.My.Component.ApplicationManager.Application.DoCmd.OpenForm(Editions.Mediaplus.Components.Office.V2013.Access.My.Component.Resources.AuResources.GetStringValue("Var_Form"), AcFormView.acDesign)
+            TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.ApplicationManager.Application.DoCmd.SelectObject(AcObjectType.acForm, TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("Var_Form"), True)
+            TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.ApplicationManager.Application.DoCmd.OpenForm(TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("Var_Form"), AcFormView.acDesign)
             ' The field list must be read here, before the learner can edit the table. A later
             ' read would give FieldTableOK nothing to compare against.
-            initFieldTable = common.getFields(Editions.Mediaplus.Components.Office.V2013.Access.My.Component.Resources.AuResources.GetStringValue("Var_Table"), Tools.Common.paramField.name, True)
+            initFieldTable = common.getFields(TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("Var_Table"), Tools.Common.paramField.name, True)
 
-            myReturn = Editions.Mediaplus.Components.Office.V2013.Access.My.Component.InitComplete.FinalTasks()
-            If myReturn.ReadyState <> ReadyState.EnuReadyState.[True] Then
+            myReturn = TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.InitComplete.FinalTasks()
+            If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return myReturn
             End If
@@ -207,104 +207,104 @@ Friend Class AU1x6410
 
         Try
             Dim myReturn As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
-            myReturn = Editions.Mediaplus.Components.Office.V2013.Access.My.Component.PreTest.CommonTasks
-            If myReturn.ReadyState <> ReadyState.EnuReadyState.[True] Then
+            myReturn = TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.PreTest.CommonTasks
+            If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return myReturn
             End If
 
             ' The application is brought forward before the state checks, which look at the
             ' live Access session.
-            Editions.Mediaplus.Components.Office.V2013.Access.My.Component.ApplicationManager.Activate()
+            TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.ApplicationManager.Activate()
 
             ' The checks run in a fixed order and stop at the first failing ReadyState.
             ' Database, objects, modes and fields are checked before the controls, so each
             ' message reflects the earliest problem.
-            myReturn = Editions.Mediaplus.Components.Office.V2013.Access.My.Component.PreTest.IsDatabaseOpened(Paths.Item("File_DestinationName_1"), Paths)
-            If myReturn.ReadyState <> ReadyState.EnuReadyState.[True] Then
+            myReturn = TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.PreTest.IsDatabaseOpened(Paths.Item("File_DestinationName_1"), Paths)
+            If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return myReturn
             End If
 
             ' Vérifie que la database contient le bon objet "cible" [Table]
-            myReturn = Editions.Mediaplus.Components.Office.V2013.Access.My.Component.PreTest.isObjectExist(Editions.Mediaplus.Components.Office.V2013.Access.My.Component.Resources.AuResources.GetStringValue("Var_Table"), AcObjectType.acTable)
-            If myReturn.ReadyState <> ReadyState.EnuReadyState.[True] Then
+            myReturn = TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.PreTest.isObjectExist(TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("Var_Table"), AcObjectType.acTable)
+            If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return myReturn
             End If
 
             ' Vérifie que la database contient le bon objet "source" [Form]
-            myReturn = Editions.Mediaplus.Components.Office.V2013.Access.My.Component.PreTest.isObjectExist(Editions.Mediaplus.Components.Office.V2013.Access.My.Component.Resources.AuResources.GetStringValue("Var_Form"), AcObjectType.acForm)
-            If myReturn.ReadyState <> ReadyState.EnuReadyState.[True] Then
+            myReturn = TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.PreTest.isObjectExist(TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("Var_Form"), AcObjectType.acForm)
+            If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return myReturn
             End If
 
             ' Vérifie que le [Form] n'est pas ouvert
-            myReturn = Editions.Mediaplus.Components.Office.V2013.Access.My.Component.PreTest.isObjectOpened(Editions.Mediaplus.Components.Office.V2013.Access.My.Component.Resources.AuResources.GetStringValue("Var_Form"), AcObjectType.acForm)
-            If myReturn.ReadyState <> ReadyState.EnuReadyState.[True] Then
+            myReturn = TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.PreTest.isObjectOpened(TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("Var_Form"), AcObjectType.acForm)
+            If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return myReturn
             End If
 
             ' Vérifie que le [Form] est Activé
-            myReturn = Editions.Mediaplus.Components.Office.V2013.Access.My.Component.PreTest.isObjectActivated(Editions.Mediaplus.Components.Office.V2013.Access.My.Component.Resources.AuResources.GetStringValue("Var_Form"), AcObjectType.acForm)
-            If myReturn.ReadyState <> ReadyState.EnuReadyState.[True] Then
+            myReturn = TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.PreTest.isObjectActivated(TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("Var_Form"), AcObjectType.acForm)
+            If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return myReturn
             End If
 
             ' Vérification que l'application est bien en mode design
-            myReturn = Editions.Mediaplus.Components.Office.V2013.Access.My.Component.PreTest.IsInEditMode(False)
-            If myReturn.ReadyState <> ReadyState.EnuReadyState.[True] Then
+            myReturn = TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.PreTest.IsInEditMode(False)
+            If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return myReturn
             End If
 
             ' Vérifie que l'application est bien dans le bon mode [Table] - source non modifiable- 
-            myReturn = Editions.Mediaplus.Components.Office.V2013.Access.My.Component.PreTest.IsValidMode(Editions.Mediaplus.Components.Office.V2013.Access.My.Component.Resources.AuResources.GetStringValue("Var_Table"), AcObjectType.acTable)
-            If myReturn.ReadyState <> ReadyState.EnuReadyState.[True] Then
+            myReturn = TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.PreTest.IsValidMode(TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("Var_Table"), AcObjectType.acTable)
+            If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return myReturn
             End If
 
             ' Vérifie que l'application est bien dans le bon mode [Form]
-            myReturn = Editions.Mediaplus.Components.Office.V2013.Access.My.Component.PreTest.IsValidMode(Editions.Mediaplus.Components.Office.V2013.Access.My.Component.Resources.AuResources.GetStringValue("Var_Form"), AcObjectType.acForm)
-            If myReturn.ReadyState <> ReadyState.EnuReadyState.[True] Then
+            myReturn = TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.PreTest.IsValidMode(TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("Var_Form"), AcObjectType.acForm)
+            If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return myReturn
             End If
 
             ' Vérifie que le [Form] - source - est ouvert sur la première enreg. 
-            myReturn = Editions.Mediaplus.Components.Office.V2013.Access.My.Component.PreTest.SourceFormOK(Editions.Mediaplus.Components.Office.V2013.Access.My.Component.Resources.AuResources.GetStringValue("Var_Form"), Editions.Mediaplus.Components.Office.V2013.Access.My.Component.Resources.AuResources.GetStringValue("Var_Table"))
-            If myReturn.ReadyState <> ReadyState.EnuReadyState.[True] Then
+            myReturn = TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.PreTest.SourceFormOK(TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("Var_Form"), TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("Var_Table"))
+            If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return myReturn
             End If
 
             ' Vérifie qu'un field [table] est unique. 
-            myReturn = Editions.Mediaplus.Components.Office.V2013.Access.My.Component.PreTest.FieldTableOK(Editions.Mediaplus.Components.Office.V2013.Access.My.Component.Resources.AuResources.GetStringValue("Var_Table"), initFieldTable)
-            If myReturn.ReadyState <> ReadyState.EnuReadyState.[True] Then
+            myReturn = TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.PreTest.FieldTableOK(TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("Var_Table"), initFieldTable)
+            If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return myReturn
             End If
 
             ' Vérification de l'existence de l'objet [Control] "combobox"
-            myReturn = Editions.Mediaplus.Components.Office.V2013.Access.My.Component.PreTest.isControlExist(Editions.Mediaplus.Components.Office.V2013.Access.My.Component.Resources.AuResources.GetStringValue("Var_Form"), Editions.Mediaplus.Components.Office.V2013.Access.My.Component.Resources.AuResources.GetStringValue("Var_ComboBoxName"), AcControlType.acComboBox)
-            If myReturn.ReadyState <> ReadyState.EnuReadyState.[True] Then
+            myReturn = TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.PreTest.isControlExist(TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("Var_Form"), TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("Var_ComboBoxName"), AcControlType.acComboBox)
+            If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return myReturn
             End If
 
             ' Vérification de l'existence de l'objet [Control] "label"
-            myReturn = Editions.Mediaplus.Components.Office.V2013.Access.My.Component.PreTest.isControlExist(Editions.Mediaplus.Components.Office.V2013.Access.My.Component.Resources.AuResources.GetStringValue("Var_Form"), Editions.Mediaplus.Components.Office.V2013.Access.My.Component.Resources.AuResources.GetStringValue("Var_LabelName"), AcControlType.acLabel)
-            If myReturn.ReadyState <> ReadyState.EnuReadyState.[True] Then
+            myReturn = TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.PreTest.isControlExist(TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("Var_Form"), TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("Var_LabelName"), AcControlType.acLabel)
+            If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return myReturn
             End If
 
-            myReturn = Editions.Mediaplus.Components.Office.V2013.Access.My.Component.PreTest.FinalTasks()
-            If myReturn.ReadyState <> ReadyState.EnuReadyState.[True] Then
+            myReturn = TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.PreTest.FinalTasks()
+            If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return myReturn
             End If
@@ -339,9 +339,9 @@ Friend Class AU1x6410
             ' Nothing here checks that the form is open or the controls exist; PreTest has
             ' already done that. If Test runs without it, the failing lookup or cast is
             ' wrapped as AU1x6410_Test_Error.
-            myForm = CType(Editions.Mediaplus.Components.Office.V2013.Access.My.Component.ApplicationManager.Application.Forms.Item(Editions.Mediaplus.Components.Office.V2013.Access.My.Component.Resources.AuResources.GetStringValue("Var_Form")), Microsoft.Office.Interop.Access.Form)
-            myComboBox = CType(myForm.Controls.Item(Editions.Mediaplus.Components.Office.V2013.Access.My.Component.Resources.AuResources.GetStringValue("Var_ComboBoxName")), Microsoft.Office.Interop.Access.ComboBox)
-            myLabel = CType(myForm.Controls.Item(Editions.Mediaplus.Components.Office.V2013.Access.My.Component.Resources.AuResources.GetStringValue("Var_LabelName")), Microsoft.Office.Interop.Access.Label)
+            myForm = CType(TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.ApplicationManager.Application.Forms.Item(TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("Var_Form")), Microsoft.Office.Interop.Access.Form)
+            myComboBox = CType(myForm.Controls.Item(TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("Var_ComboBoxName")), Microsoft.Office.Interop.Access.ComboBox)
+            myLabel = CType(myForm.Controls.Item(TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("Var_LabelName")), Microsoft.Office.Interop.Access.Label)
 
             ' Pass requires both conditions: the combo box starts strictly right of the
             ' label's right edge, and the two controls overlap vertically. Access measures
@@ -354,13 +354,13 @@ Friend Class AU1x6410
                 ' The failure branch sets only the message, not a score, and still returns
                 ' True so grading finishes normally. It traces "Html_Response_A" instead of
                 ' "Ok" and skips the final trace below.
-                result.Message = Editions.Mediaplus.Components.Office.V2013.Access.My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
+                result.Message = TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_A")
-                Return New ReadyState(ReadyState.EnuReadyState.[True])
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             Else
                 ' Only this branch sets a score.
                 result.Score = 100
-                result.Message = Editions.Mediaplus.Components.Office.V2013.Access.My.Component.Resources.AuResources.HtmlWellDone
+                result.Message = TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.Resources.AuResources.HtmlWellDone
             End If
 
         Catch exc1 As TelbeFen.Common.Exceptions.WindowsApplicationException
@@ -379,7 +379,7 @@ Friend Class AU1x6410
             myLabel = Nothing
         End Try
         TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
-        Return New ReadyState(ReadyState.EnuReadyState.[True])
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
@@ -387,15 +387,15 @@ Friend Class AU1x6410
 
         Try
             Dim myReturnState As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
-            myReturnState = Editions.Mediaplus.Components.Office.V2013.Access.My.Component.TestComplete.CommonTasks
-            If myReturnState.ReadyState <> ReadyState.EnuReadyState.[True] Then
+            myReturnState = TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.TestComplete.CommonTasks
+            If myReturnState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' If CommonTasks returns Null, files in the working folder are still closed
                 ' before returning. Any other non-True state returns at once without closing
                 ' them. If that close also fails, its state is returned instead of Null.
-                If myReturnState.ReadyState = ReadyState.EnuReadyState.Null Then
+                If myReturnState.ReadyState = ReadyState.EnuReadyState.Ko Then
                     Dim returnState As ReadyState
-                    returnState = Editions.Mediaplus.Components.Office.V2013.Access.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-                    If returnState.ReadyState <> ReadyState.EnuReadyState.[True] Then
+                    returnState = TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
+                    If returnState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return returnState
                     End If
@@ -406,30 +406,30 @@ Friend Class AU1x6410
 
             ' Database settings are restored while the working file is still open. Both
             ' restores use the values saved in PreInit.
-            Editions.Mediaplus.Components.Office.V2013.Access.My.Component.TestComplete.RestoreParamDatabase(userParameters)
+            TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.TestComplete.RestoreParamDatabase(userParameters)
 
-            Editions.Mediaplus.Components.Office.V2013.Access.My.Component.TestComplete.CloseWorkingFile(Paths.Item("File_DestinationName_1"), Paths)
+            TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.TestComplete.CloseWorkingFile(Paths.Item("File_DestinationName_1"), Paths)
 
             ' A non-True state here returns before RestoreParamUser, so user parameters are
             ' left unrestored on that path.
-            myReturnState = Editions.Mediaplus.Components.Office.V2013.Access.My.Component.TestComplete.CloseOtherFiles()
-            If myReturnState.ReadyState <> ReadyState.EnuReadyState.[True] Then
+            myReturnState = TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.TestComplete.CloseOtherFiles()
+            If myReturnState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return myReturnState
             End If
 
-            Editions.Mediaplus.Components.Office.V2013.Access.My.Component.TestComplete.RestoreParamUser(userParameters)
+            TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.TestComplete.RestoreParamUser(userParameters)
 
             ' The working folder is closed after both restores, and finalTasks runs only if
             ' this succeeds.
-            myReturnState = Editions.Mediaplus.Components.Office.V2013.Access.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-            If myReturnState.ReadyState <> ReadyState.EnuReadyState.[True] Then
+            myReturnState = TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
+            If myReturnState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return myReturnState
             End If
 
             ' Termine le programme "iOffice" si besoin
-            Editions.Mediaplus.Components.Office.V2013.Access.My.Component.TestComplete.finalTasks(Paths.WorkingFolder)
+            TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.TestComplete.finalTasks(Paths.WorkingFolder)
 
         Catch exc1 As TelbeFen.Common.Exceptions.WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")

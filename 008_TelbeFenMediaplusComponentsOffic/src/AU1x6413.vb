@@ -3,7 +3,7 @@ Imports TelbeFen.Common.Exceptions
 Imports TelbeFen.Mediaplus.Client.Plugin
 Imports TelbeFen.Mediaplus.Client.Plugin.Base
 Imports TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.Tools
-Imports Interop = Microsoft.Office.Interop
+Imports OfficeInterop = Microsoft.Office.Interop
 Friend Class AU1x6413
     Inherits AssignedUnitModel
 
@@ -44,12 +44,12 @@ Friend Class AU1x6413
         Try
             Dim IsValidated As AssignedUnit.ReadyState
             IsValidated = My.Component.PreInit.initAU(Resources)
-            If Not IsValidated.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Validated Then
+            If Not IsValidated.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return IsValidated
             End If
 
             IsValidated = My.Component.PreInit.IsValidApplication()
-            If Not IsValidated.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Validated Then
+            If Not IsValidated.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return IsValidated
             End If
@@ -90,7 +90,7 @@ Friend Class AU1x6413
         Try
             Dim IsValidated As AssignedUnit.ReadyState
             IsValidated = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
-            If Not IsValidated.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Validated Then
+            If Not IsValidated.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return IsValidated
             End If
@@ -139,22 +139,22 @@ Friend Class AU1x6413
         Try
             Dim IsValidated As AssignedUnit.ReadyState
             IsValidated = My.Component.InitComplete.CommonTasks()
-            If Not IsValidated.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Validated Then
+            If Not IsValidated.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return IsValidated
             End If
 
             ' The report is selected and opened in design view so that Test can read its sections
             ' and controls. PreTest later requires it to be open and activated.
-            My.Component.ApplicationManager.Application.DoCmd.SelectObject(Interop.Access.AcObjectType.acReport, My.Component.Resources.AuResources.GetStringValue("Var_Report"), True)
-            My.Component.ApplicationManager.Application.DoCmd.OpenReport(My.Component.Resources.AuResources.GetStringValue("Var_Report"), Interop.Access.AcView.acViewDesign)
+            My.Component.ApplicationManager.Application.DoCmd.SelectObject(OfficeInterop.Access.AcObjectType.acReport, My.Component.Resources.AuResources.GetStringValue("Var_Report"), True)
+            My.Component.ApplicationManager.Application.DoCmd.OpenReport(My.Component.Resources.AuResources.GetStringValue("Var_Report"), OfficeInterop.Access.AcView.acViewDesign)
             ' Snapshot of the table's field names, taken once the database is open and before the
             ' trainee works. FieldTableOK in PreTest compares the current fields against it to
             ' detect deleted or emptied fields.
             initFieldTable = commonTool.getFields(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Tools.Common.paramField.name, True)
 
             IsValidated = My.Component.InitComplete.FinalTasks()
-            If Not IsValidated.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Validated Then
+            If Not IsValidated.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return IsValidated
             End If
@@ -179,58 +179,58 @@ Friend Class AU1x6413
         Try
             Dim IsValidated As AssignedUnit.ReadyState
             IsValidated = My.Component.PreTest.CommonTasks()
-            If Not IsValidated.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Validated Then
+            If Not IsValidated.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return IsValidated
             End If
             My.Component.ApplicationManager.Activate()
             ' Teste si la base est ouverte
             IsValidated = My.Component.PreTest.IsDatabaseOpened(Paths("File_DestinationName_1"), Paths)
-            If Not IsValidated.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Validated Then
+            If Not IsValidated.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Base non ouverte
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return IsValidated
             End If
             ' Test de l'Etat de la méthodologie
-            IsValidated = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Interop.Access.AcObjectType.acTable)
-            If Not IsValidated.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Validated Then
+            IsValidated = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Table"), OfficeInterop.Access.AcObjectType.acTable)
+            If Not IsValidated.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return IsValidated
             End If
 
-            IsValidated = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Report"), Interop.Access.AcObjectType.acReport)
-            If Not IsValidated.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Validated Then
+            IsValidated = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Report"), OfficeInterop.Access.AcObjectType.acReport)
+            If Not IsValidated.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return IsValidated
             End If
 
-            IsValidated = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("Var_Report"), Interop.Access.AcObjectType.acReport)
-            If Not IsValidated.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Validated Then
+            IsValidated = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("Var_Report"), OfficeInterop.Access.AcObjectType.acReport)
+            If Not IsValidated.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return IsValidated
             End If
 
-            IsValidated = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("Var_Report"), Interop.Access.AcObjectType.acReport)
-            If Not IsValidated.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Validated Then
+            IsValidated = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("Var_Report"), OfficeInterop.Access.AcObjectType.acReport)
+            If Not IsValidated.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return IsValidated
             End If
 
             IsValidated = My.Component.PreTest.IsInEditMode(False)
-            If Not IsValidated.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Validated Then
+            If Not IsValidated.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return IsValidated
             End If
 
-            IsValidated = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Interop.Access.AcObjectType.acTable)
-            If Not IsValidated.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Validated Then
+            IsValidated = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Table"), OfficeInterop.Access.AcObjectType.acTable)
+            If Not IsValidated.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return IsValidated
             End If
 
-            IsValidated = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Report"), Interop.Access.AcObjectType.acReport)
-            If Not IsValidated.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Validated Then
+            IsValidated = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Report"), OfficeInterop.Access.AcObjectType.acReport)
+            If Not IsValidated.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Mode Incorrect
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return IsValidated
@@ -238,27 +238,27 @@ Friend Class AU1x6413
 
             ' Test de l'objet de base : la table
             IsValidated = My.Component.PreTest.SourceReportOK(My.Component.Resources.AuResources.GetStringValue("Var_Report"), My.Component.Resources.AuResources.GetStringValue("Var_Table"))
-            If Not IsValidated.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Validated Then
+            If Not IsValidated.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return IsValidated
             End If
 
             ' Teste si la section de l'état a été déplacée
-            IsValidated = My.Component.PreTest.isSectionReportExist(My.Component.Resources.AuResources.GetStringValue("Var_Report"), Interop.Access.AcSection.acGroupLevel1Header)
-            If Not IsValidated.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Validated Then
+            IsValidated = My.Component.PreTest.isSectionReportExist(My.Component.Resources.AuResources.GetStringValue("Var_Report"), OfficeInterop.Access.AcSection.acGroupLevel1Header)
+            If Not IsValidated.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return IsValidated
             End If
 
             ' Teste que les champs non supprimés, ou vidé de contenu
             IsValidated = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("Var_Table"), initFieldTable)
-            If Not IsValidated.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Validated Then
+            If Not IsValidated.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return IsValidated
             End If
 
             IsValidated = My.Component.PreTest.FinalTasks()
-            If Not IsValidated.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Validated Then
+            If Not IsValidated.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return IsValidated
             End If
@@ -279,9 +279,9 @@ Friend Class AU1x6413
     End Function
 
     Public Overrides Function Test(ByRef result As Interfaces.AssignedUnit.Result) As AssignedUnit.ReadyState
-        Dim Report As Interop.Access.Report = Nothing
-        Dim Section As Interop.Access.Section = Nothing
-        Dim Line As Interop.Access.Line = Nothing
+        Dim Report As OfficeInterop.Access.Report = Nothing
+        Dim Section As OfficeInterop.Access.Section = Nothing
+        Dim Line As OfficeInterop.Access.Line = Nothing
         Dim countLines As Integer = 0
         ' Assigned before the Try, so the caller's reference points to a fresh Result even when
         ' the test throws.
@@ -293,7 +293,7 @@ Friend Class AU1x6413
             ' The Reports collection holds only open reports, so this relies on InitComplete
             ' having opened the report and on PreTest having confirmed it is still open and has a
             ' group-level-1 header.
-            Section = Report.Section(Interop.Access.AcSection.acGroupLevel1Header)
+            Section = Report.Section(OfficeInterop.Access.AcSection.acGroupLevel1Header)
             ' countLine returns 0 when reading the controls throws, so such an error reaches the
             ' trainee as the missing-line message (response A) instead of being raised.
             countLines = countLine(Section, Line)
@@ -303,7 +303,7 @@ Friend Class AU1x6413
                 ' Every verdict returns Validated. The ready state only says that the test ran,
                 ' and the outcome travels in result.Message. Score is set to 100 only on the
                 ' success path.
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Validated)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' This check runs before Height is read. Line holds only the last match from
@@ -312,7 +312,7 @@ Friend Class AU1x6413
             If countLines > 1 Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Validated)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' tester si la ligne est cachée
@@ -321,7 +321,7 @@ Friend Class AU1x6413
                 ' header, counts as correct.
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Validated)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             result.Score = 100
@@ -343,7 +343,7 @@ Friend Class AU1x6413
 
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Validated)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As AssignedUnit.ReadyState
@@ -351,13 +351,13 @@ Friend Class AU1x6413
         Try
             Dim IsValidated As AssignedUnit.ReadyState
             IsValidated = My.Component.TestComplete.CommonTasks()
-            If Not IsValidated.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Validated Then
+            If Not IsValidated.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only an Unknown state still closes the files in the working folder before
                 ' returning. Any other non-validated state returns without closing them.
-                If IsValidated.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Unknown Then
+                If IsValidated.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     Dim closeState As AssignedUnit.ReadyState
                     closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-                    If Not closeState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Validated Then
+                    If Not closeState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return closeState
                     End If
@@ -371,14 +371,14 @@ Friend Class AU1x6413
                 My.Component.TestComplete.RestoreParamDatabase(userParams)
                 My.Component.TestComplete.CloseWorkingFile(Paths("File_DestinationName_1"), Paths)
                 IsValidated = My.Component.TestComplete.CloseOtherFiles()
-                If Not IsValidated.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Validated Then
+                If Not IsValidated.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                     Return IsValidated
                 End If
 
                 My.Component.TestComplete.RestoreParamUser(userParams)
                 IsValidated = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-                If Not IsValidated.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Validated Then
+                If Not IsValidated.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                     Return IsValidated
                 End If
@@ -403,14 +403,14 @@ Friend Class AU1x6413
 
     ' Prototype from helper
 
-    Public Function countLine(ByVal section As Interop.Access.Section, ByRef Line As Interop.Access.Line) As Integer
+    Public Function countLine(ByVal section As OfficeInterop.Access.Section, ByRef Line As OfficeInterop.Access.Line) As Integer
         ' Counts the line controls in the section and hands back the last one found through Line.
         ' An empty section gives 0, and an exception also gives 0, with Line left as it was.
         Dim returnValue As Integer = 0
         Try
             TraceHelp.DebutTrace(Me.GetType.ToString, "countLine")
             For i As Integer = 0 To section.Controls.Count - 1
-                If commonTool.getControlType(section.Controls(i)) = Interop.Access.AcControlType.acLine Then
+                If commonTool.getControlType(section.Controls(i)) = OfficeInterop.Access.AcControlType.acLine Then
                     Line = section.Controls(i)
                     returnValue += 1
                 End If

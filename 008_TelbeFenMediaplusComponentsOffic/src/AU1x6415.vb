@@ -67,12 +67,12 @@ Friend Class AU1x6415
             Dim myReadyState As New ReadyState
 
             myReadyState = My.Component.PreInit.initAU(Resources)
-            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.ReadyStateOK Then
+            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
                 Return myReadyState
             End If
 
             myReadyState = My.Component.PreInit.IsValidApplication()
-            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.ReadyStateOK Then
+            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return myReadyState
             End If
@@ -115,7 +115,7 @@ Friend Class AU1x6415
 
             'CommonTasks
             myReadyState = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
-            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.ReadyStateOK Then
+            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return myReadyState
             End If
@@ -162,7 +162,7 @@ Friend Class AU1x6415
 
             'CommonTasks
             myReadyState = My.Component.InitComplete.CommonTasks()
-            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.ReadyStateOK Then
+            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return myReadyState
             End If
@@ -177,7 +177,7 @@ Friend Class AU1x6415
             initFieldTable = commonTools.getFields(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Tools.Common.paramField.name, True)
             myReadyState = My.Component.InitComplete.FinalTasks()
 
-            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.ReadyStateOK Then
+            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return myReadyState
             End If
@@ -214,7 +214,7 @@ Friend Class AU1x6415
 
             'CommonTasks
             myReadyState = My.Component.PreTest.CommonTasks()
-            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.ReadyStateOK Then
+            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
@@ -223,53 +223,53 @@ Friend Class AU1x6415
             ' The application is brought to the front before its state is read.
             My.Component.ApplicationManager.Activate()
             myReadyState = My.Component.PreTest.IsDatabaseOpened(Paths("File_DestinationName_1"), Paths)
-            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.ReadyStateOK Then
+            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
             myReadyState = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Table"), AcObjectType.acTable)
-            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.ReadyStateOK Then
+            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
             myReadyState = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Report"), AcObjectType.acReport)
-            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.ReadyStateOK Then
+            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
 
             myReadyState = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("Var_Report"), AcObjectType.acReport)
-            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.ReadyStateOK Then
+            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
             myReadyState = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("Var_Report"), AcObjectType.acReport)
-            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.ReadyStateOK Then
+            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
             myReadyState = My.Component.PreTest.IsInEditMode(False)
-            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.ReadyStateOK Then
+            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
             myReadyState = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Table"), AcObjectType.acTable)
-            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.ReadyStateOK Then
+            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
             myReadyState = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Report"), AcObjectType.acReport)
-            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.ReadyStateOK Then
+            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
             myReadyState = My.Component.PreTest.SourceReportOK(My.Component.Resources.AuResources.GetStringValue("Var_Report"), My.Component.Resources.AuResources.GetStringValue("Var_Table"))
-            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.ReadyStateOK Then
+            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
             myReadyState = My.Component.PreTest.isSectionReportExist(My.Component.Resources.AuResources.GetStringValue("Var_Report"), AcSection.acHeader)
-            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.ReadyStateOK Then
+            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
@@ -277,12 +277,12 @@ Friend Class AU1x6415
             ' the lookup there would throw and be reported as a Test error instead of learner
             ' feedback.
             myReadyState = My.Component.PreTest.isControlExist(My.Component.Resources.AuResources.GetStringValue("Var_Report"), AcSection.acHeader, My.Component.Resources.AuResources.GetStringValue("Var_LabelName"), AcControlType.acLabel)
-            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.ReadyStateOK Then
+            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
             myReadyState = My.Component.PreTest.TextLabelOK(My.Component.Resources.AuResources.GetStringValue("Var_Report"), 1, My.Component.Resources.AuResources.GetStringValue("Var_LabelName"), My.Component.Resources.AuResources.GetStringValue("Var_LabelText"))
-            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.ReadyStateOK Then
+            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
@@ -290,13 +290,13 @@ Friend Class AU1x6415
 
             myReadyState = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("Var_Table"), initFieldTable)
 
-            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.ReadyStateOK Then
+            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
 
             myReadyState = My.Component.PreTest.FinalTasks()
-            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.ReadyStateOK Then
+            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
@@ -343,7 +343,7 @@ Friend Class AU1x6415
             If myLabel.FontName.ToLower = "calibri" Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return New ReadyState(ReadyState.EnuReadyState.ReadyStateOK)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' The size is compared exactly. Any other value, 10.5 for example, falls through to
@@ -351,7 +351,7 @@ Friend Class AU1x6415
             If myLabel.FontSize = 11 Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New ReadyState(ReadyState.EnuReadyState.ReadyStateOK)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' ForeColor is compared as a single whole number. A colour with the same look but a
@@ -359,14 +359,14 @@ Friend Class AU1x6415
             If myLabel.ForeColor = 8355711 Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New ReadyState(ReadyState.EnuReadyState.ReadyStateOK)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' A label that is not italic gets message D, so full marks also require italics.
             If myLabel.FontItalic = False Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_D")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
-                Return New ReadyState(ReadyState.EnuReadyState.ReadyStateOK)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' Score is assigned only on this path.
@@ -389,7 +389,7 @@ Friend Class AU1x6415
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
 
-        Return New ReadyState(ReadyState.EnuReadyState.ReadyStateOK)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
     End Function
 #End Region
@@ -408,13 +408,13 @@ Friend Class AU1x6415
 
             'CommonTasks
             myReadyState = My.Component.TestComplete.CommonTasks()
-            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.ReadyStateOK Then
+            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
                 ' Only an error state triggers an attempt to close the working-folder files before
                 ' returning. Other states that are not OK return without closing anything. If that
                 ' close attempt fails, its result is returned in place of the original one.
-                If myReadyState.ReadyState = ReadyState.EnuReadyState.ReadyStateError Then
+                If myReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
                     Dim myCloseReadyState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-                    If Not myCloseReadyState.ReadyState = ReadyState.EnuReadyState.ReadyStateOK Then
+                    If Not myCloseReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return myCloseReadyState
                     End If
@@ -426,7 +426,7 @@ Friend Class AU1x6415
             My.Component.TestComplete.RestoreParamDatabase(userParameters)
             My.Component.TestComplete.CloseWorkingFile(Paths("File_DestinationName_1"), Paths)
             myReadyState = My.Component.TestComplete.CloseOtherFiles()
-            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.ReadyStateOK Then
+            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return myReadyState
             End If
@@ -434,7 +434,7 @@ Friend Class AU1x6415
             ' parameters saved in PreInit are not restored.
             My.Component.TestComplete.RestoreParamUser(userParameters)
             myReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.ReadyStateOK Then
+            If Not myReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return myReadyState
             End If

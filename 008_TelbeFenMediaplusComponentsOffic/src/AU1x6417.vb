@@ -55,12 +55,12 @@ Friend Class AU1x6417
 
             'Initialisation de l'AU
             tmpResult = My.Component.PreInit.initAU(Resources)
-            If tmpResult.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If tmpResult.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return tmpResult
             End If
             'verifier la validité de l'environement
             tmpResult = My.Component.PreInit.IsValidApplication()
-            If tmpResult.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If tmpResult.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return tmpResult
             End If
@@ -108,7 +108,7 @@ Friend Class AU1x6417
             Dim tmpReadyState As ReadyState
             'Initialisation de l'AU
             tmpReadyState = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
-            If tmpReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If tmpReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return tmpReadyState
             End If
@@ -164,7 +164,7 @@ Friend Class AU1x6417
             Dim tmpReadyState As ReadyState
             'Initialisation de l'AU
             tmpReadyState = My.Component.InitComplete.CommonTasks()
-            If tmpReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If tmpReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return tmpReadyState
             End If
@@ -180,7 +180,7 @@ Friend Class AU1x6417
             initFieldTable = common.getFields(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Tools.Common.paramField.name, True)
 
             tmpReadyState = My.Component.InitComplete.FinalTasks()
-            If tmpReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If tmpReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return tmpReadyState
             End If
@@ -213,7 +213,7 @@ Friend Class AU1x6417
             Dim tmpReadyState As ReadyState
             'Initialisation de l'AU
             tmpReadyState = My.Component.PreTest.CommonTasks()
-            If tmpReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If tmpReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return tmpReadyState
             End If
@@ -222,76 +222,76 @@ Friend Class AU1x6417
             My.Component.ApplicationManager.Activate()
             'Vérifier si la base a bien été ouverte.
             tmpReadyState = My.Component.PreTest.IsDatabaseOpened(Paths.Item("File_DestinationName_1"), Paths)
-            If tmpReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If tmpReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return tmpReadyState
             End If
             'Vérifier si la table existe.
             tmpReadyState = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
 
-            If tmpReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If tmpReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return tmpReadyState
             End If
             tmpReadyState = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcObjectType.acReport)
-            If tmpReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If tmpReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return tmpReadyState
             End If
             tmpReadyState = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcObjectType.acReport)
-            If tmpReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If tmpReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return tmpReadyState
             End If
             tmpReadyState = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcObjectType.acReport)
-            If tmpReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If tmpReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return tmpReadyState
             End If
             'Check si on est bien en design mode
             tmpReadyState = My.Component.PreTest.IsInEditMode(False)
-            If tmpReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If tmpReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return tmpReadyState
             End If
             'Check si on est bien dans le bon mode pour la table et le rapport
             tmpReadyState = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If tmpReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If tmpReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return tmpReadyState
             End If
             tmpReadyState = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcObjectType.acReport)
-            If tmpReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If tmpReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return tmpReadyState
             End If
             tmpReadyState = My.Component.PreTest.SourceReportOK(My.Component.Resources.AuResources.GetStringValue("Var_Report"), My.Component.Resources.AuResources.GetStringValue("Var_Table"))
-            If tmpReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If tmpReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return tmpReadyState
             End If
             'Vérifier si la Section du rapport existe
             tmpReadyState = My.Component.PreTest.isSectionReportExist(My.Component.Resources.AuResources.GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcSection.acGroupLevel1Header)
-            If tmpReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If tmpReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return tmpReadyState
             End If
             'Vérifier si le controle partie section existe
             tmpReadyState = My.Component.PreTest.isControlExist(My.Component.Resources.AuResources.GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcSection.acGroupLevel1Header, My.Component.Resources.AuResources.GetStringValue("Var_ControlName"), Microsoft.Office.Interop.Access.AcControlType.acLine)
-            If tmpReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If tmpReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return tmpReadyState
             End If
 
             'CheckTable Column
             tmpReadyState = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("Var_Table"), initFieldTable)
-            If tmpReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If tmpReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return tmpReadyState
             End If
 
             tmpReadyState = My.Component.PreTest.FinalTasks()
-            If tmpReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If tmpReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return tmpReadyState
             End If
@@ -350,7 +350,7 @@ Friend Class AU1x6417
             If (theLine.BorderWidth <> 2) Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' A BorderColor of exactly zero fails with Html_Response_B. Any non-zero colour
@@ -358,7 +358,7 @@ Friend Class AU1x6417
             If theLine.BorderColor = 0 Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
 
@@ -385,7 +385,7 @@ Friend Class AU1x6417
             theLine = Nothing
         End Try
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New ReadyState(ReadyState.EnuReadyState.Ready)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
     End Function
 
     ''' <summary>
@@ -403,11 +403,11 @@ Friend Class AU1x6417
             ' When CommonTasks is not Ready, the working files are closed only for NotReady. Any
             ' other non-Ready state leaves them open. In both cases the CommonTasks state is
             ' returned, unless the closing itself fails.
-            If tmpReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If tmpReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 'Le test n'est pas réussi donc on peut fermer tous les fichiers
-                If tmpReadyState.ReadyState = ReadyState.EnuReadyState.NotReady Then
+                If tmpReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
                     Dim result As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-                    If result.ReadyState <> ReadyState.EnuReadyState.Ready Then
+                    If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return result
                     End If
@@ -423,7 +423,7 @@ Friend Class AU1x6417
 
             My.Component.TestComplete.CloseWorkingFile(Paths("File_DestinationName_1"), Paths)
             tmpReadyState = My.Component.TestComplete.CloseOtherFiles()
-            If tmpReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If tmpReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return tmpReadyState
             End If
@@ -433,7 +433,7 @@ Friend Class AU1x6417
 
             ' The working folder is closed last, after the user parameters have been restored.
             tmpReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-            If tmpReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If tmpReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return tmpReadyState
             End If

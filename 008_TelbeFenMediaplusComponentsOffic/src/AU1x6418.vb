@@ -77,11 +77,11 @@ Friend Class AU1x6418
 
             'traitement commun
             returnReadyState = My.Component.PreInit.initAU(Me.Resources)
-            If returnReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then Return returnReadyState
+            If returnReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then Return returnReadyState
 
             '---------------------- dependances ------------------------
             returnReadyState = My.Component.PreInit.IsValidApplication
-            If returnReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If returnReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return returnReadyState
             End If
@@ -129,7 +129,7 @@ Friend Class AU1x6418
 
             'traitement commun
             returnReadyState = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
-            If returnReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If returnReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return returnReadyState
             End If
@@ -185,7 +185,7 @@ Friend Class AU1x6418
             'Traitement commun
             Dim returnReadyState As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
             returnReadyState = My.Component.InitComplete.CommonTasks()
-            If returnReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If returnReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return returnReadyState
             End If
@@ -199,7 +199,7 @@ Friend Class AU1x6418
 
             'Traitement final
             returnReadyState = My.Component.InitComplete.FinalTasks()
-            If returnReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If returnReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return returnReadyState
             End If
@@ -234,7 +234,7 @@ Friend Class AU1x6418
             'Traitement commun
             Dim returnReadyState As ReadyState
             returnReadyState = My.Component.PreTest.CommonTasks()
-            If returnReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If returnReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnReadyState
             End If
@@ -246,91 +246,91 @@ Friend Class AU1x6418
             'si non, affichage d'une msgbox et retour aux conseils
             'si oui, activation de l'application
             returnReadyState = My.Component.PreTest.IsDatabaseOpened(Me.Paths("File_DestinationName_1"), Me.Paths)
-            If returnReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If returnReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnReadyState
             End If
 
             'vérifie que la table existe 
             returnReadyState = My.Component.PreTest.isObjectExist(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Var_Table"), AccessInterop.AcObjectType.acTable)
-            If returnReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If returnReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnReadyState
             End If
 
             'vérifie que l'état existe 
             returnReadyState = My.Component.PreTest.isObjectExist(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Var_Report"), AccessInterop.AcObjectType.acReport)
-            If returnReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If returnReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnReadyState
             End If
 
             'vérifie que l'état est fermé 
             returnReadyState = My.Component.PreTest.isObjectOpened(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Var_Report"), AccessInterop.AcObjectType.acReport)
-            If returnReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If returnReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnReadyState
             End If
 
             'vérifie que l'état n'est pas actif et affichage d'une msgbox
             returnReadyState = My.Component.PreTest.isObjectActivated(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Var_Report"), AccessInterop.AcObjectType.acReport)
-            If returnReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If returnReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnReadyState
             End If
 
             'vérifie que la table est fermeé 
             returnReadyState = My.Component.PreTest.IsInEditMode(False)
-            If returnReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If returnReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnReadyState
             End If
 
             'vérifie que l'on est en mode changement pour la table
             returnReadyState = My.Component.PreTest.IsValidMode(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Var_Table"), AccessInterop.AcObjectType.acTable)
-            If returnReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If returnReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnReadyState
             End If
 
             'vérifie que l'on est en mode changement pour l'état
             returnReadyState = My.Component.PreTest.IsValidMode(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Var_Report"), AccessInterop.AcObjectType.acReport)
-            If returnReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If returnReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnReadyState
             End If
 
             'vérifie que l'état a la même source d'enregistrement que la table
             returnReadyState = My.Component.PreTest.SourceReportOK(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Var_Report"), CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Var_Table"))
-            If returnReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If returnReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnReadyState
             End If
 
             'vérifie que la section Détail de l'état existe 
             returnReadyState = My.Component.PreTest.isSectionReportExist(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Var_Report"), AccessInterop.AcSection.acDetail)
-            If returnReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If returnReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnReadyState
             End If
 
             'vérifie que le controle de l'état existe 
             returnReadyState = My.Component.PreTest.isControlExist(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Var_Report"), AccessInterop.AcSection.acDetail, CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Var_ControlName"), AccessInterop.AcControlType.acTextBox)
-            If returnReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If returnReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnReadyState
             End If
 
             'vérifie que la liste des champs de la table existe 
             returnReadyState = My.Component.PreTest.FieldTableOK(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Var_Table"), Me.initFieldTable)
-            If returnReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If returnReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnReadyState
             End If
 
             'Traitement Final
             returnReadyState = My.Component.PreTest.FinalTasks()
-            If returnReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If returnReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnReadyState
             End If
@@ -384,14 +384,14 @@ Friend Class AU1x6418
             If mycondition.Count = 0 Then
                 result.Message = CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Html_Response_A")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             'vérifie qu'il ait bien une condition de mise en forme (operateur : supérieur ou égal (6), valeur : 1000, couleur : 13020235)
             If mycondition.Count > 1 Then
                 result.Message = CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             ElseIf (mycondition.Item(0).Operator <> AccessInterop.AcFormatConditionOperator.acGreaterThanOrEqual) Or _
                 (mycondition.Item(0).Expression1 <> "1000") Or _
                 (mycondition.Item(0).ForeColor <> 13020235) Then
@@ -399,7 +399,7 @@ Friend Class AU1x6418
                 'condition complete KO
                 result.Message = CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             'La conditionnelle doit être parfaite pour arriver ici
@@ -425,7 +425,7 @@ Friend Class AU1x6418
             mycondition = Nothing 'condition de mise en forme
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New ReadyState(ReadyState.EnuReadyState.Ready)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
     End Function
 #End Region
 
@@ -441,12 +441,12 @@ Friend Class AU1x6418
             'Traitement commun
             Dim returnReadyState As ReadyState
             returnReadyState = My.Component.TestComplete.CommonTasks()
-            If returnReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If returnReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' On NotReady, the files in the working folder are closed first. If that close
                 ' fails, its state is returned instead of the CommonTasks state.
-                If returnReadyState.ReadyState = ReadyState.EnuReadyState.NotReady Then
+                If returnReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
                     Dim closeReadyState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
-                    If closeReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+                    If closeReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return closeReadyState
                     End If
@@ -465,7 +465,7 @@ Friend Class AU1x6418
             returnReadyState = My.Component.TestComplete.CloseOtherFiles()
             ' If the user does not close the other files, the method returns here, and user
             ' parameters and the working folder are left as they are on this pass.
-            If returnReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If returnReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return returnReadyState
             End If
@@ -475,7 +475,7 @@ Friend Class AU1x6418
 
             'ferme les fichiers office à l’emplacement de l’Jalralor Folder
             returnReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
-            If returnReadyState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If returnReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return returnReadyState
             End If

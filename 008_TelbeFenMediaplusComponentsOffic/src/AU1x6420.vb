@@ -50,9 +50,9 @@ Friend Class AU1x6420
 			Dim ru As Base.AssignedUnit.ReadyState
 
 			ru = My.Component.PreInit.initAU(Resources)
-			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.NecessaryElementAreReady Then Return ru
+			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return ru
 			ru = My.Component.PreInit.IsValidApplication
-			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.NecessaryElementAreReady Then
+			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
 				Return ru
 			End If
@@ -90,7 +90,7 @@ Friend Class AU1x6420
 		Dim frs As Base.Component.FolderInfos
 		Try
 			ru = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
-			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.NecessaryElementAreReady Then
+			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Init")
 				Return ru
 			End If
@@ -136,7 +136,7 @@ Friend Class AU1x6420
 		Try
 
 			ru = My.Component.InitComplete.CommonTasks()
-			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.NecessaryElementAreReady Then
+			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
 				Return ru
 			End If
@@ -149,7 +149,7 @@ Friend Class AU1x6420
 			' before PreTest.
 			initFieldTable = common.getFields(CType(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Var_Table"), Tools.Common.paramField.name, True)
 			ru = My.Component.InitComplete.FinalTasks()
-			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.NecessaryElementAreReady Then
+			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
 				Return ru
 			End If
@@ -183,7 +183,7 @@ Friend Class AU1x6420
 
 			ru = My.Component.PreTest.CommonTasks
 
-			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.NecessaryElementAreReady Then
+			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return ru
 			End If
@@ -191,19 +191,19 @@ Friend Class AU1x6420
 			' Access is activated before its open objects are inspected.
 			My.Component.ApplicationManager.Activate()
 			ru = My.Component.PreTest.IsDatabaseOpened(Paths.Item("File_DestinationName_1"), Paths)
-			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.NecessaryElementAreReady Then
+			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return ru
 			End If
 
 			ru = My.Component.PreTest.isObjectExist(CType(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.NecessaryElementAreReady Then
+			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return ru
 			End If
 
 			ru = My.Component.PreTest.isObjectExist(CType(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcObjectType.acReport)
-			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.NecessaryElementAreReady Then
+			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return ru
 			End If
@@ -211,45 +211,45 @@ Friend Class AU1x6420
 			' Test reads the report through the Reports collection, which only holds open reports,
 			' so the report must be open and active at this point.
 			ru = My.Component.PreTest.isObjectOpened(CType(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcObjectType.acReport)
-			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.NecessaryElementAreReady Then
+			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return ru
 			End If
 
 			ru = My.Component.PreTest.isObjectActivated(CType(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcObjectType.acReport)
-			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.NecessaryElementAreReady Then
+			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return ru
 			End If
 
 			' On verifie que tout est clos dans Access
 			ru = My.Component.PreTest.IsInEditMode(False)
-			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.NecessaryElementAreReady Then
+			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return ru
 			End If
 
 			ru = My.Component.PreTest.IsValidMode(CType(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.NecessaryElementAreReady Then
+			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return ru
 			End If
 
 			ru = My.Component.PreTest.IsValidMode(CType(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcObjectType.acReport)
-			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.NecessaryElementAreReady Then
+			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return ru
 			End If
 
 			ru = My.Component.PreTest.SourceReportOK(CType(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Var_Report"), CType(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Var_Table"))
-			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.NecessaryElementAreReady Then
+			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return ru
 			End If
 
 			' The section is checked first, because the control checks below look inside it.
 			ru = My.Component.PreTest.isSectionReportExist(CType(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcSection.acGroupLevel1Header)
-			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.NecessaryElementAreReady Then
+			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return ru
 			End If
@@ -257,24 +257,24 @@ Friend Class AU1x6420
 			' group level 1 header. Without them, the lookup in Test would fail with an exception
 			' instead of giving feedback.
 			ru = My.Component.PreTest.isControlExist(CType(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcSection.acGroupLevel1Header, CType(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Var_Label1Name"), Microsoft.Office.Interop.Access.AcControlType.acLabel)
-			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.NecessaryElementAreReady Then
+			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return ru
 			End If
 
 			ru = My.Component.PreTest.isControlExist(CType(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcSection.acGroupLevel1Header, CType(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Var_Label2Name"), Microsoft.Office.Interop.Access.AcControlType.acLabel)
-			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.NecessaryElementAreReady Then
+			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return ru
 			End If
 
 			ru = My.Component.PreTest.isControlExist(CType(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcSection.acGroupLevel1Header, CType(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Var_Label3Name"), Microsoft.Office.Interop.Access.AcControlType.acLabel)
-			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.NecessaryElementAreReady Then
+			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return ru
 			End If
 			ru = My.Component.PreTest.isControlExist(CType(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcSection.acGroupLevel1Header, CType(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Var_Label4Name"), Microsoft.Office.Interop.Access.AcControlType.acLabel)
-			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.NecessaryElementAreReady Then
+			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return ru
 			End If
@@ -283,7 +283,7 @@ Friend Class AU1x6420
 			'' --- VERIFICATION DES CHAMPS
 
 			ru = My.Component.PreTest.FieldTableOK(CType(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Var_Table"), initFieldTable)
-			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.NecessaryElementAreReady Then
+			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return ru
 			End If
@@ -291,7 +291,7 @@ Friend Class AU1x6420
 			' --- NE RIEN METTRE EN DESSOUS DE CECI --- 
 
 			ru = My.Component.PreTest.FinalTasks()
-			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.NecessaryElementAreReady Then
+			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return ru
 			End If
@@ -371,7 +371,7 @@ Friend Class AU1x6420
 				Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_A")
 				' A wrong answer still returns NecessaryElementAreReady. The outcome is carried by
 				' result.Message, and Score keeps its default.
-				Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.NecessaryElementAreReady)
+				Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 			End If
 			' Reached only when all four labels are selected, so any count above 4 means other
 			' controls were selected too. Example: the four labels plus one text box gives i = 5,
@@ -379,7 +379,7 @@ Friend Class AU1x6420
 			If i <> 4 Then
 				result.Message = CType(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Html_Response_B")
 				Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_B")
-				Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.NecessaryElementAreReady)
+				Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 			Else
 				' The full score is given only when exactly the four expected labels are selected
 				' and nothing else.
@@ -403,7 +403,7 @@ Friend Class AU1x6420
 			ctrlLabel = Nothing
 		End Try
 		Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Ok")
-		Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.NecessaryElementAreReady)
+		Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 	End Function
 
 	Public Overrides Function TestComplete() As Base.AssignedUnit.ReadyState
@@ -414,12 +414,12 @@ Friend Class AU1x6420
 
 
 			ru = My.Component.TestComplete.CommonTasks()
-			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.NecessaryElementAreReady Then
+			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				' Even when the unit never finished initialising, files left in the working folder
 				' are closed. The original state is returned unless that closing itself fails.
-				If ru.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.IsNotYetInitialised Then
+				If ru.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
 					Dim ruClose As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-					If ruClose.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.NecessaryElementAreReady Then
+					If ruClose.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 						Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
 						Return ruClose
 					End If
@@ -434,13 +434,13 @@ Friend Class AU1x6420
 			My.Component.TestComplete.CloseWorkingFile(Paths.Item("File_DestinationName_1"), Paths)
 
 			ru = My.Component.TestComplete.CloseOtherFiles()
-			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.NecessaryElementAreReady Then
+			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
 				Return ru
 			End If
 			My.Component.TestComplete.RestoreParamUser(userParameters)
 			ru = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.NecessaryElementAreReady Then
+			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
 				Return ru
 			End If

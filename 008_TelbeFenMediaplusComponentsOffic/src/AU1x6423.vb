@@ -59,19 +59,19 @@ Class AU1x6423
         TraceHelp.DebutTrace(Me.GetType().ToString(), "PreInit")
         Try
 
-            Dim rdyState As ReadyState
+            Dim rdyState As AssignedUnit.ReadyState
 
             'Initialisation de la classe Resources    
             rdyState = My.Component.PreInit.initAU(Resources)
             ' If the resources are not ready, the phase stops before it touches the working
             ' folder or the registry.
-            If Not rdyState.ReadyState = ReadyState.EnuReadyState.IsReady Then
+            If Not rdyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return rdyState
             End If
 
             'Vérification de l'application hôte
             rdyState = My.Component.PreInit.IsValidApplication()
-            If Not rdyState.ReadyState = ReadyState.EnuReadyState.IsReady Then
+            If Not rdyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return rdyState
             End If
@@ -112,10 +112,10 @@ Class AU1x6423
         Dim FoldersInfos As FolderInfos = Nothing
         Try
 
-            Dim rdyState As ReadyState
+            Dim rdyState As AssignedUnit.ReadyState
             'Tâches communes AU
             rdyState = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
-            If Not rdyState.ReadyState = ReadyState.EnuReadyState.IsReady Then
+            If Not rdyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
                 Return rdyState
             End If
@@ -155,11 +155,11 @@ Class AU1x6423
         TraceHelp.DebutTrace(Me.GetType().ToString(), "InitComplete")
 
         Try
-            Dim State As ReadyState
+            Dim State As AssignedUnit.ReadyState
 
             'Tâches communes AU
             State = My.Component.InitComplete.CommonTasks()
-            If Not State.ReadyState = ReadyState.EnuReadyState.IsReady Then
+            If Not State.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return State
             End If
@@ -170,7 +170,7 @@ Class AU1x6423
             My.Component.ApplicationManager.Application.DoCmd.OpenForm(My.Component.Resources.AuResources.GetStringValue("Var_Form"), AcFormView.acDesign)
 
             State = My.Component.InitComplete.FinalTasks()
-            If Not State.ReadyState = ReadyState.EnuReadyState.IsReady Then
+            If Not State.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return State
             End If
@@ -193,9 +193,9 @@ Class AU1x6423
     Public Overrides Function PreTest() As AssignedUnit.ReadyState
         TraceHelp.DebutTrace(Me.GetType().ToString(), "PreTest")
         Try
-            Dim commonRdy As ReadyState
+            Dim commonRdy As AssignedUnit.ReadyState
             commonRdy = My.Component.PreTest.CommonTasks()
-            If Not commonRdy.ReadyState = ReadyState.EnuReadyState.IsReady Then
+            If Not commonRdy.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return commonRdy
             End If
@@ -204,14 +204,14 @@ Class AU1x6423
             My.Component.ApplicationManager.Activate()
 
             commonRdy = My.Component.PreTest.IsDatabaseOpened(Paths.Item("File_DestinationName_1"), Paths)
-            If Not commonRdy.ReadyState = ReadyState.EnuReadyState.IsReady Then
+            If Not commonRdy.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return commonRdy
             End If
 
             'Tâches communes AU
             commonRdy = My.Component.PreTest.FinalTasks()
-            If Not commonRdy.ReadyState = ReadyState.EnuReadyState.IsReady Then
+            If Not commonRdy.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return commonRdy
             End If
@@ -248,7 +248,7 @@ Class AU1x6423
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_A")
                 ' A wrong answer is not an error. The phase still reports IsReady, and the
                 ' score of 0 is carried in result.
-                Return New AssignedUnit.ReadyState(ReadyState.EnuReadyState.IsReady)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             result.Score = 100
@@ -266,22 +266,22 @@ Class AU1x6423
         ' This point is reached only on a correct answer, because the wrong answer returns
         ' earlier with its own trace.
         TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
-        Return New AssignedUnit.ReadyState(ReadyState.EnuReadyState.IsReady)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As AssignedUnit.ReadyState
         TraceHelp.DebutTrace(Me.GetType().ToString(), "TestComplete")
         Try
 
-            Dim commonRdy As ReadyState
+            Dim commonRdy As AssignedUnit.ReadyState
             commonRdy = My.Component.TestComplete.CommonTasks()
-            If Not commonRdy.ReadyState = ReadyState.EnuReadyState.IsReady Then
-                ' Under IsReadyByForce the working folder files are still forced closed. The
+            If Not commonRdy.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                ' Under Ko the working folder files are still forced closed. The
                 ' forced state is returned unless that closing fails, in which case the
                 ' closing state is returned instead.
-                If commonRdy.ReadyState = ReadyState.EnuReadyState.IsReadyByForce Then
-                    Dim Rdy As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-                    If Not Rdy.ReadyState = ReadyState.EnuReadyState.IsReady Then
+                If commonRdy.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                    Dim Rdy As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
+                    If Not Rdy.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return Rdy
                     End If
@@ -297,7 +297,7 @@ Class AU1x6423
             My.Component.TestComplete.CloseWorkingFile(Paths.Item("File_DestinationName_1"), Paths)
 
             commonRdy = My.Component.TestComplete.CloseOtherFiles()
-            If Not commonRdy.ReadyState = ReadyState.EnuReadyState.IsReady Then
+            If Not commonRdy.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return commonRdy
             End If
@@ -307,7 +307,7 @@ Class AU1x6423
             My.Component.TestComplete.RestoreParamUser(userParameters)
 
             commonRdy = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-            If Not commonRdy.ReadyState = ReadyState.EnuReadyState.IsReady Then
+            If Not commonRdy.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return commonRdy
             End If

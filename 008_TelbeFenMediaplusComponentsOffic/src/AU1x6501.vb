@@ -109,13 +109,13 @@ Friend Class AU1x6501
             readyState = My.Component.PreInit.initAU(Me.Resources)
 
             'Exit if initAU returns a state not Ready
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then Return readyState
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return readyState
 
             'Check that the application is valid.
             readyState = My.Component.PreInit.IsValidApplication()
 
             'Exit if IsValidApplication returns a state not Ready
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' FinTrace is called before every return and throw so that each DebutTrace of
                 ' the phase is matched.
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
@@ -190,7 +190,7 @@ Friend Class AU1x6501
             Dim readyState As AssignedUnit.ReadyState
             'Exit if there is an error during the initialisation process
             readyState = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return readyState
             End If
@@ -275,7 +275,7 @@ Friend Class AU1x6501
             Dim readyState As AssignedUnit.ReadyState
             'Exit if an error occured during the initialisation complate
             readyState = My.Component.InitComplete.CommonTasks()
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return readyState
             End If
@@ -300,7 +300,7 @@ Friend Class AU1x6501
 '******************************'
 
             readyState = My.Component.InitComplete.FinalTasks()
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return readyState
             End If
@@ -343,7 +343,7 @@ Friend Class AU1x6501
             Dim readyState As AssignedUnit.ReadyState
             'Exit if an error occured during the pre test process
             readyState = My.Component.PreTest.CommonTasks()
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
@@ -358,20 +358,20 @@ Friend Class AU1x6501
             ' rely on earlier ones. The database must be confirmed open before objects inside
             ' it are queried.
             readyState = My.Component.PreTest.IsDatabaseOpened(Paths("File_DestinationName_1"), Me.Paths)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
 
             readyState = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
 
             ' Same early-return rule as the previous check.
             readyState = My.Component.PreTest.IsInEditMode(False)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
@@ -379,19 +379,19 @@ Friend Class AU1x6501
             ' Checks the clients table name as a table here and as a form in the next call,
             ' each stopping at the first state that is not Ready.
             readyState = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
 
             readyState = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), Microsoft.Office.Interop.Access.AcObjectType.acForm)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
 
             readyState = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), initFieldTable)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
@@ -406,7 +406,7 @@ Friend Class AU1x6501
 
             'All test are passed
             readyState = My.Component.PreTest.FinalTasks()
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
@@ -455,14 +455,14 @@ Friend Class AU1x6501
                 ' A wrong answer still returns Ready, because the phase itself succeeded and
                 ' the verdict travels in result.Message. Only exceptions signal a failure of
                 ' the step.
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'Verify if the current object is a report.
             If My.Component.ApplicationManager.Application.CurrentObjectType <> Microsoft.Office.Interop.Access.AcObjectType.acReport Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_E")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_E")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'Verify if the modified report is clients.
@@ -470,7 +470,7 @@ Friend Class AU1x6501
             And Not My.Component.ApplicationManager.Application.CurrentObjectName.ToLower = My.Component.Resources.AuResources.GetStringValue("var_defaultReport_Name").ToLower Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_E")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_E")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             Dim rReport As Microsoft.Office.Interop.Access.Report
@@ -484,7 +484,7 @@ Friend Class AU1x6501
             If Not rReport.RecordSource.ToLower = My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name").ToLower Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'Retrieve values from fields on the report.
@@ -504,7 +504,7 @@ Friend Class AU1x6501
             If Not initFieldTable.Equals(fieldsValues) Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
 
@@ -524,7 +524,7 @@ Friend Class AU1x6501
             If Not initFieldTable.Equals(controlsValues) Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
 '******************************'
@@ -549,7 +549,7 @@ Friend Class AU1x6501
 
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
 
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     ''' <summary>
@@ -571,17 +571,17 @@ Friend Class AU1x6501
             Dim readyState As AssignedUnit.ReadyState
             'Exit if an error occured during the test complete process
             readyState = My.Component.TestComplete.CommonTasks()
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' Only a NotReady state from CommonTasks still closes the files in the working
                 ' folder before returning. If that closing fails, its state replaces the
                 ' original one, and any other non-Ready state returns without closing
                 ' anything.
-                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.NotReady Then
+                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim closeState As AssignedUnit.ReadyState
                     closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
 
-                    If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                    If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return closeState
                     End If
@@ -600,7 +600,7 @@ Friend Class AU1x6501
             My.Component.TestComplete.CloseWorkingFile(Me.Paths("File_DestinationName_1"), Me.Paths)
 
             readyState = My.Component.TestComplete.CloseOtherFiles()
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return readyState
             End If
@@ -617,7 +617,7 @@ Friend Class AU1x6501
 '*** section              ***'
 '******************************'
             readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return readyState
             End If

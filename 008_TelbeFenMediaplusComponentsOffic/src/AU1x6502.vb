@@ -104,13 +104,13 @@ Friend Class AU1x6502
             'Initialisation : Ressources, Propriétés ...
             '--------------------------------------------------------------------------            
             Dim rValue As ReadyState = My.Component.PreInit.initAU(Resources)
-            If rValue.ReadyState <> ReadyState.EnuReadyState.Accept Then Return rValue
+            If rValue.ReadyState <> ReadyState.EnuReadyState.Ok Then Return rValue
 
             'test si l'application courante est compatible avec l'unité affectée
             rValue = My.Component.PreInit.IsValidApplication()
             ' An incompatible application stops here, before the working folder is emptied or any
             ' setting is saved, so there is nothing to restore later.
-            If rValue.ReadyState <> ReadyState.EnuReadyState.Accept Then
+            If rValue.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return rValue
             End If
@@ -179,7 +179,7 @@ Friend Class AU1x6502
             'tache commune à toutes les Au
             '--------------------------------------------------------------------------
             Dim rValue As ReadyState = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
-            If rValue.ReadyState <> ReadyState.EnuReadyState.Accept Then
+            If rValue.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return rValue
             End If
@@ -245,7 +245,7 @@ Friend Class AU1x6502
             'tache commune à toutes les Au
             '--------------------------------------------------------------------------
             Dim rValue As ReadyState = My.Component.InitComplete.CommonTasks()
-            If rValue.ReadyState <> ReadyState.EnuReadyState.Accept Then
+            If rValue.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return rValue
             End If
@@ -268,7 +268,7 @@ Friend Class AU1x6502
             ' By this point initFieldTable holds the clients table fields as copied, captured
             ' before the report was opened in layout view. PreTest compares the learner's table
             ' against this snapshot, not against a list in the resources.
-            If rValue.ReadyState <> ReadyState.EnuReadyState.Accept Then
+            If rValue.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return rValue
             End If
@@ -301,7 +301,7 @@ Friend Class AU1x6502
         TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.Tools.TraceHelp.DebutTrace(Me.GetType.ToString, "PreTest")
         Try
             Dim rValue As ReadyState = My.Component.PreTest.CommonTasks()
-            If rValue.ReadyState <> ReadyState.EnuReadyState.Accept Then
+            If rValue.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rValue
             End If
@@ -314,7 +314,7 @@ Friend Class AU1x6502
             rValue = My.Component.PreTest.IsDatabaseOpened(Paths("File_DestinationName_1"), Paths)
             ' Confirms that the database open in Access is the working copy resolved from
             ' File_DestinationName_1.
-            If rValue.ReadyState <> ReadyState.EnuReadyState.Accept Then
+            If rValue.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rValue
             End If
@@ -323,12 +323,12 @@ Friend Class AU1x6502
             rValue = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
             ' Existence of the table and the report is checked first, because the open, active and
             ' mode checks below only make sense for an object that exists.
-            If rValue.ReadyState <> ReadyState.EnuReadyState.Accept Then
+            If rValue.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rValue
             End If
             rValue = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("var_reportClients_Name"), Microsoft.Office.Interop.Access.AcObjectType.acReport)
-            If rValue.ReadyState <> ReadyState.EnuReadyState.Accept Then
+            If rValue.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rValue
             End If
@@ -337,7 +337,7 @@ Friend Class AU1x6502
             '--- verif si objet Open
             rValue = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("var_reportClients_Name"), Microsoft.Office.Interop.Access.AcObjectType.acReport)
             ' The report opened in InitComplete must still be open when the test starts.
-            If rValue.ReadyState <> ReadyState.EnuReadyState.Accept Then
+            If rValue.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rValue
             End If
@@ -345,7 +345,7 @@ Friend Class AU1x6502
 
             '--- verif  activation de objet
             rValue = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("var_reportClients_Name"), Microsoft.Office.Interop.Access.AcObjectType.acReport)
-            If rValue.ReadyState <> ReadyState.EnuReadyState.Accept Then
+            If rValue.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rValue
             End If
@@ -353,7 +353,7 @@ Friend Class AU1x6502
             '--- verif si on est en EditMode off
             rValue = My.Component.PreTest.IsInEditMode(False)
             ' Passing False means the step expects edit mode to be off.
-            If rValue.ReadyState <> ReadyState.EnuReadyState.Accept Then
+            If rValue.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rValue
             End If
@@ -362,13 +362,13 @@ Friend Class AU1x6502
             rValue = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
             ' Run for the table and then the report. Both must pass before the field and record
             ' checks.
-            If rValue.ReadyState <> ReadyState.EnuReadyState.Accept Then
+            If rValue.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rValue
             End If
 
             rValue = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("var_reportClients_Name"), Microsoft.Office.Interop.Access.AcObjectType.acReport)
-            If rValue.ReadyState <> ReadyState.EnuReadyState.Accept Then
+            If rValue.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rValue
             End If
@@ -376,7 +376,7 @@ Friend Class AU1x6502
             rValue = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), initFieldTable)
             ' Compared against initFieldTable, which InitComplete filled. If InitComplete returned
             ' early, that list was never filled from the table.
-            If rValue.ReadyState <> ReadyState.EnuReadyState.Accept Then
+            If rValue.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rValue
             End If
@@ -385,7 +385,7 @@ Friend Class AU1x6502
             rValue = My.Component.PreTest.CountRecord(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), 51)
             ' The expected record count 51 is a literal here, not a resource value, so it must
             ' follow any change to the rows of the copied database.
-            If rValue.ReadyState <> ReadyState.EnuReadyState.Accept Then
+            If rValue.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rValue
             End If
@@ -393,7 +393,7 @@ Friend Class AU1x6502
             '--- verif si la Source de lobjet report existe
             rValue = My.Component.PreTest.SourceReportOK(My.Component.Resources.AuResources.GetStringValue("var_reportClients_Name"), My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"))
             ' The report's record source must be the clients table named in the resources.
-            If rValue.ReadyState <> ReadyState.EnuReadyState.Accept Then
+            If rValue.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rValue
             End If
@@ -402,7 +402,7 @@ Friend Class AU1x6502
             'tache commune à toutes les Au
             '--------------------------------------------------------------------------
             rValue = My.Component.PreTest.FinalTasks()
-            If rValue.ReadyState <> ReadyState.EnuReadyState.Accept Then
+            If rValue.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rValue
             End If
@@ -443,7 +443,7 @@ Friend Class AU1x6502
                 ' AU1x6502_Test_Error instead of a hint. Score is not set on this path.
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
                 TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Accept)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             '--- verif si l'etat clients est en aperçu avant impression
@@ -454,7 +454,7 @@ Friend Class AU1x6502
                 ' phase ran, not that the learner passed.
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
                 TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Accept)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Score 100 is set only when both checks above pass.
@@ -475,7 +475,7 @@ Friend Class AU1x6502
         ' The "Ok" trace tag marks a pass. The failure paths tag their trace with the response key
         ' instead.
         TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Accept)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 #End Region
 
@@ -488,13 +488,13 @@ Friend Class AU1x6502
         TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.Tools.TraceHelp.DebutTrace(Me.GetType.ToString, "TestComplete")
         Try
             Dim rValue As ReadyState = My.Component.TestComplete.CommonTasks()
-            If rValue.ReadyState <> ReadyState.EnuReadyState.Accept Then
+            If rValue.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' On Restart, the files in the working folder are closed before returning, so the
                 ' restarted step does not find the working copy still held open. Any other
                 ' non-Accept state returns without closing files or restoring settings.
-                If rValue.ReadyState = ReadyState.EnuReadyState.Restart Then
+                If rValue.ReadyState = ReadyState.EnuReadyState.Ko Then
                     Dim closeValue As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-                    If closeValue.ReadyState <> ReadyState.EnuReadyState.Accept Then
+                    If closeValue.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return closeValue
                     End If
@@ -519,7 +519,7 @@ Friend Class AU1x6502
             rValue = My.Component.TestComplete.CloseOtherFiles()
             ' A failure here returns before RestoreParamUser and before the working folder files
             ' are closed, so the user's saved parameters are not restored on this path.
-            If rValue.ReadyState <> ReadyState.EnuReadyState.Accept Then
+            If rValue.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return rValue
             End If
@@ -536,7 +536,7 @@ Friend Class AU1x6502
             rValue = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
             ' Runs after the user parameters are restored and after the working file and the other
             ' files were closed above.
-            If rValue.ReadyState <> ReadyState.EnuReadyState.Accept Then
+            If rValue.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return rValue
             End If

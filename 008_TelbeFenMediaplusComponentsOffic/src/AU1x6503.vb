@@ -58,7 +58,7 @@ Friend Class AU1x6503
         Try
             Dim pResult = My.Component.PreInit.initAU(Me.Resources)
 
-            If Not (pResult.ReadyState = ReadyState.EnuReadyState.enuReadyStateOK) Then
+            If Not (pResult.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 Return pResult
             End If
 
@@ -66,7 +66,7 @@ Friend Class AU1x6503
             ' its state and skips all later setup.
             pResult = My.Component.PreInit.IsValidApplication()
 
-            If Not (pResult.ReadyState = ReadyState.EnuReadyState.enuReadyStateOK) Then
+            If Not (pResult.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return pResult
             End If
@@ -107,7 +107,7 @@ Friend Class AU1x6503
         Try
             'Ecritures des parametres de la base 
             pResult = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
-            If Not (pResult.ReadyState = ReadyState.EnuReadyState.enuReadyStateOK) Then
+            If Not (pResult.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return pResult
             End If
@@ -152,7 +152,7 @@ Friend Class AU1x6503
         TraceHelp.DebutTrace(Me.GetType.ToString, "InitComplete")
         Try
             Dim pResult As ReadyState = My.Component.InitComplete.CommonTasks()
-            If Not (pResult.ReadyState = ReadyState.EnuReadyState.enuReadyStateOK) Then
+            If Not (pResult.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return pResult
             End If
@@ -174,7 +174,7 @@ Friend Class AU1x6503
             End If
 
             pResult = My.Component.InitComplete.FinalTasks()
-            If Not (pResult.ReadyState = ReadyState.EnuReadyState.enuReadyStateOK) Then
+            If Not (pResult.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return pResult
             End If
@@ -201,7 +201,7 @@ Friend Class AU1x6503
         Try
             Dim pResult As ReadyState = My.Component.PreTest.CommonTasks()
 
-            If Not (pResult.ReadyState = ReadyState.EnuReadyState.enuReadyStateOK) Then
+            If Not (pResult.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return pResult
             End If
@@ -212,7 +212,7 @@ Friend Class AU1x6503
             'Tester que la base est ouverte
             pResult = My.Component.PreTest.IsDatabaseOpened(Paths("File_DestinationName_1"), Paths)
 
-            If Not (pResult.ReadyState = ReadyState.EnuReadyState.enuReadyStateOK) Then
+            If Not (pResult.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return pResult
             End If
@@ -221,7 +221,7 @@ Friend Class AU1x6503
             pResult = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), _
                                                          Microsoft.Office.Interop.Access.AcObjectType.acTable)
 
-            If Not (pResult.ReadyState = ReadyState.EnuReadyState.enuReadyStateOK) Then
+            If Not (pResult.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return pResult
             End If
@@ -229,7 +229,7 @@ Friend Class AU1x6503
             'Test si le rapport existe
             pResult = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("var_ReportClientsDep_Name"), _
                                                          Microsoft.Office.Interop.Access.AcObjectType.acReport)
-            If Not (pResult.ReadyState = ReadyState.EnuReadyState.enuReadyStateOK) Then
+            If Not (pResult.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return pResult
             End If
@@ -237,7 +237,7 @@ Friend Class AU1x6503
             'Test si le rapport est ouvert 
             pResult = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("var_ReportClientsDep_Name"), _
                                                           Microsoft.Office.Interop.Access.AcObjectType.acReport)
-            If Not (pResult.ReadyState = ReadyState.EnuReadyState.enuReadyStateOK) Then
+            If Not (pResult.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return pResult
             End If
@@ -245,7 +245,7 @@ Friend Class AU1x6503
             'Test si le rapport est activé 
             pResult = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("var_ReportClientsDep_Name"), _
                                                              Microsoft.Office.Interop.Access.AcObjectType.acReport)
-            If Not (pResult.ReadyState = ReadyState.EnuReadyState.enuReadyStateOK) Then
+            If Not (pResult.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return pResult
             End If
@@ -253,7 +253,7 @@ Friend Class AU1x6503
             'Test si la base n'est pas en mode edition 
             'Supposer que la base n'est pas en mode edition 
             pResult = My.Component.PreTest.IsInEditMode(False)
-            If Not (pResult.ReadyState = ReadyState.EnuReadyState.enuReadyStateOK) Then
+            If Not (pResult.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return pResult
             End If
@@ -261,7 +261,7 @@ Friend Class AU1x6503
             'Test si le mode de la vue est normal 
             pResult = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), _
                                                        Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If Not (pResult.ReadyState = ReadyState.EnuReadyState.enuReadyStateOK) Then
+            If Not (pResult.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return pResult
             End If
@@ -269,7 +269,7 @@ Friend Class AU1x6503
             'Test si le mode de la vue est normal 
             pResult = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("var_ReportClientsDep_Name"), _
                                                        Microsoft.Office.Interop.Access.AcObjectType.acReport)
-            If Not (pResult.ReadyState = ReadyState.EnuReadyState.enuReadyStateOK) Then
+            If Not (pResult.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return pResult
             End If
@@ -277,7 +277,7 @@ Friend Class AU1x6503
             'Vérification de l'exixtence des champs de l'table 
             pResult = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), initFieldTable)
 
-            If Not (pResult.ReadyState = ReadyState.EnuReadyState.enuReadyStateOK) Then
+            If Not (pResult.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return pResult
             End If
@@ -286,13 +286,13 @@ Friend Class AU1x6503
             pResult = My.Component.PreTest.SourceReportOK(My.Component.Resources.AuResources.GetStringValue("var_ReportClientsDep_Name"), _
                                                           My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"))
 
-            If Not (pResult.ReadyState = ReadyState.EnuReadyState.enuReadyStateOK) Then
+            If Not (pResult.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return pResult
             End If
 
             pResult = My.Component.PreTest.FinalTasks()
-            If Not (pResult.ReadyState = ReadyState.EnuReadyState.enuReadyStateOK) Then
+            If Not (pResult.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return pResult
             End If
@@ -337,7 +337,7 @@ Friend Class AU1x6503
             If (nBrlvls = 0) Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return (New ReadyState(ReadyState.EnuReadyState.enuReadyStateOK))
+                Return (New ReadyState(ReadyState.EnuReadyState.Ok))
             End If
 
             'Vérifciation de l'existence du regroupement sur le rapport 
@@ -348,7 +348,7 @@ Friend Class AU1x6503
                 If (pReportDep.GroupLevel(cpt).GroupHeader Or pReportDep.GroupLevel(cpt).GroupFooter) Then
                     result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
                     TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                    Return (New ReadyState(ReadyState.EnuReadyState.enuReadyStateOK))
+                    Return (New ReadyState(ReadyState.EnuReadyState.Ok))
                 End If
             Next
 
@@ -375,7 +375,7 @@ Friend Class AU1x6503
 
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return (New ReadyState(ReadyState.EnuReadyState.enuReadyStateOK))
+                Return (New ReadyState(ReadyState.EnuReadyState.Ok))
             End If
 
             result.Score = 100
@@ -393,7 +393,7 @@ Friend Class AU1x6503
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return (New ReadyState(ReadyState.EnuReadyState.enuReadyStateOK))
+        Return (New ReadyState(ReadyState.EnuReadyState.Ok))
 
     End Function
 
@@ -402,12 +402,12 @@ Friend Class AU1x6503
 
         Try
             Dim pResult As ReadyState = My.Component.TestComplete.CommonTasks()
-            If Not (pResult.ReadyState = ReadyState.EnuReadyState.enuReadyStateOK) Then
+            If Not (pResult.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 ' On KO the working folder is still cleared before returning. If that clearing
                 ' fails, its state is returned instead of the original KO.
-                If pResult.ReadyState = ReadyState.EnuReadyState.enuReadyStateKO Then
+                If pResult.ReadyState = ReadyState.EnuReadyState.Ko Then
                     Dim pResultClose As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-                    If Not (pResultClose.ReadyState = ReadyState.EnuReadyState.enuReadyStateOK) Then
+                    If Not (pResultClose.ReadyState = ReadyState.EnuReadyState.Ok) Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return pResultClose
                     End If
@@ -424,7 +424,7 @@ Friend Class AU1x6503
 
             pResult = My.Component.TestComplete.CloseOtherFiles()
             'Fermer toutes les autres bases non fermées 
-            If Not (pResult.ReadyState = ReadyState.EnuReadyState.enuReadyStateOK) Then
+            If Not (pResult.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return pResult
             End If
@@ -434,7 +434,7 @@ Friend Class AU1x6503
 
             pResult = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
 
-            If Not (pResult.ReadyState = ReadyState.EnuReadyState.enuReadyStateOK) Then
+            If Not (pResult.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return pResult
             End If

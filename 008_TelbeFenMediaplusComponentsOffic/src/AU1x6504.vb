@@ -39,7 +39,7 @@ Friend Class AU1x6504
     ''' userParameters is filled in PreInit and read back in TestComplete. The same instance must
     ''' live across both phases for the settings to be restored.
     ''' </summary>
-    Private common As New Common
+    Private common As New Tools.Common
     Private dialogbox As New DialogBox
 
     ' ---------------------------------------------------------------------------------------'
@@ -618,7 +618,7 @@ Friend Class AU1x6504
                 ' Even when CommonTasks reports Cancel, the working folder's files are still
                 ' closed. The Cancel state is then returned, unless closing fails, in which case
                 ' the closing state is returned instead.
-                If retState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Cancel Then
+                If retState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim closeState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If Not closeState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

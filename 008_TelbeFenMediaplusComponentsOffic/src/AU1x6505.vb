@@ -191,7 +191,7 @@ Friend Class AU1x6505
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return rs
             End If
-            My.Component.ApplicationManager.Application.DoCmd.SelectObject(objecttype:=AcObjectType.acReport, objectname:=Aut.Resources.AuResources.GetStringValue("var_ReportClientsDep_Name"), inwindow:=True)
+            My.Component.ApplicationManager.Application.DoCmd.SelectObject(objecttype:=AcObjectType.acReport, objectname:=Aut.Resources.AuResources.GetStringValue("var_ReportClientsDep_Name"), InDatabaseWindow:=True)
 
             ' Must run before the learner works, because PreTest treats this list as the expected
             ' field set.
@@ -474,7 +474,7 @@ Friend Class AU1x6505
             If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' Ok_HideNextSteps still closes the working folder's files before returning. Any
                 ' other non-Ok state is returned as is.
-                If rs.ReadyState = ReadyState.EnuReadyState.Ok_HideNextSteps Then
+                If rs.ReadyState = ReadyState.EnuReadyState.Ko Then
                     rs = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -47,12 +47,12 @@ Class AU1x6507
 
             ' First fonction to init the parmeters. 
             autestReadyState = My.Component.PreInit.initAU(Me.Resources)
-            If autestReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.True Then Return autestReadyState
+            If autestReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return autestReadyState
 
 
             ' Check the valid application
             autestReadyState = My.Component.PreInit.IsValidApplication()
-            If autestReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.True Then
+            If autestReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return autestReadyState
             End If
@@ -69,7 +69,7 @@ Class AU1x6507
             My.Component.PreInit.CommonTasks()
 
             autestReadyState = My.Component.ApplicationManager.IsPrinterExist(Me.Resources)
-            If autestReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.True Then
+            If autestReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return autestReadyState
             End If
@@ -116,7 +116,7 @@ Class AU1x6507
 
             ' Check the common tasks :
             CI = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
-            If CI.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.True Then
+            If CI.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "Init")
                 Return CI
             End If
@@ -164,7 +164,7 @@ Class AU1x6507
             Dim autestReadyState As Client.Plugin.Base.AssignedUnit.ReadyState
 
             autestReadyState = My.Component.InitComplete.CommonTasks()
-            If autestReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.True Then
+            If autestReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "InitComplete")
                 Return autestReadyState
             End If
@@ -193,7 +193,7 @@ Class AU1x6507
             End If
 
             autestReadyState = My.Component.InitComplete.FinalTasks()
-            If autestReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.True Then
+            If autestReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "InitComplete")
                 Return autestReadyState
             End If
@@ -224,7 +224,7 @@ Class AU1x6507
             ' Check the common tasks :
             '              - Stop directives and close application.
             autestReadyState = My.Component.PreTest.CommonTasks()
-            If autestReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.True Then
+            If autestReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return autestReadyState
             End If
@@ -233,7 +233,7 @@ Class AU1x6507
 
             ' Check printer:
             autestReadyState = My.Component.ApplicationManager.IsPrinterExist(Me.Resources)
-            If autestReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.True Then
+            If autestReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return autestReadyState
             End If
@@ -241,7 +241,7 @@ Class AU1x6507
             ' Check the Working database
             autestReadyState = My.Component.PreTest.IsDatabaseOpened(Me.Paths("File_DestinationName_1"), _
                                                                             Me.Paths)
-            If autestReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.True Then
+            If autestReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return autestReadyState
             End If
@@ -250,7 +250,7 @@ Class AU1x6507
             ' Check if Table exists 
             autestReadyState = My.Component.PreTest.isObjectExist(AuResources.GetStringValue("var_tableClients_Name"), _
                                                                         AcObjectType.acTable)
-            If autestReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.True Then
+            If autestReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return autestReadyState
             End If
@@ -258,7 +258,7 @@ Class AU1x6507
             ' Check if Report exists 
             autestReadyState = My.Component.PreTest.isObjectExist(AuResources.GetStringValue("var_ReportClientsDep_Name"), _
                                                                         AcObjectType.acReport)
-            If autestReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.True Then
+            If autestReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return autestReadyState
             End If
@@ -266,54 +266,54 @@ Class AU1x6507
             ' if the report is open
             autestReadyState = My.Component.PreTest.isObjectOpened(AuResources.GetStringValue("var_ReportClientsDep_Name"), _
                                                                              AcObjectType.acReport)
-            If autestReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.True Then
+            If autestReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return autestReadyState
             End If
             ' if the report is activated
             autestReadyState = My.Component.PreTest.isObjectActivated(AuResources.GetStringValue("var_ReportClientsDep_Name"), _
                                                                              AcObjectType.acReport)
-            If autestReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.True Then
+            If autestReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return autestReadyState
             End If
 
             ' Add : is in edit mode
             autestReadyState = My.Component.PreTest.IsInEditMode(False)
-            If autestReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.True Then
+            If autestReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return autestReadyState
             End If
 
             ' Add : mode
             autestReadyState = My.Component.PreTest.IsValidMode(AuResources.GetStringValue("var_tableClients_Name"), AcObjectType.acTable)
-            If autestReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.True Then
+            If autestReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return autestReadyState
             End If
 
             autestReadyState = My.Component.PreTest.IsValidMode(AuResources.GetStringValue("var_ReportClientsDep_Name"), AcObjectType.acReport)
-            If autestReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.True Then
+            If autestReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return autestReadyState
             End If
 
             ' Check if the fields names are good 
             autestReadyState = My.Component.PreTest.FieldTableOK(AuResources.GetStringValue("var_tableClients_Name"), initFieldTable)
-            If autestReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.True Then
+            If autestReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return autestReadyState
             End If
             ' Check 3 : filter
             autestReadyState = My.Component.PreTest.SourceReportOK(AuResources.GetStringValue("var_ReportClientsDep_Name"), _
                                                                     AuResources.GetStringValue("var_tableClients_Name"))
-            If autestReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.True Then
+            If autestReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return autestReadyState
             End If
             ' Save the initiales values
             autestReadyState = My.Component.PreTest.FinalTasks()
-            If autestReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.True Then
+            If autestReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return autestReadyState
             End If
@@ -367,7 +367,7 @@ Class AU1x6507
                 ' the feedback message, and Score is never set on this path.
                 result.Message = AuResources.GetStringValue("Html_Response_A")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_A")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.True)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             ' Bytes 8 and 9 are the two low bytes of the right margin. This check runs only once
             ' the left margin has passed, so a wrong left margin hides a wrong right margin from
@@ -375,7 +375,7 @@ Class AU1x6507
             If CType(reportClientsDep.PrtMip, Byte())(8) <> RightMargin1 Or CType(reportClientsDep.PrtMip, Byte())(9) <> RightMargin2 Then
                 result.Message = AuResources.GetStringValue("Html_Response_B")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_B")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.True)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             ' Reached only when both margin checks match.
             result.Score = 100
@@ -391,7 +391,7 @@ Class AU1x6507
             Throw wae
         End Try
         Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Ok")
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.True)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As Client.Plugin.Base.AssignedUnit.ReadyState
@@ -403,12 +403,12 @@ Class AU1x6507
 
             ' Check the common tasks :
             autestReadyState = My.Component.TestComplete.CommonTasks()
-            If autestReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.True Then
+            If autestReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only a False state triggers closing the working-folder files before returning.
                 ' If that close fails, its state is returned instead of the CommonTasks state.
-                If (autestReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.False) Then
+                If (autestReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko) Then
                     Dim closeReadyState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
-                    If closeReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.True Then
+                    If closeReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                         Return closeReadyState
                     End If
@@ -423,7 +423,7 @@ Class AU1x6507
 
             ' Check to close the other files 
             autestReadyState = My.Component.TestComplete.CloseOtherFiles()
-            If autestReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.True Then
+            If autestReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return autestReadyState
             End If
@@ -462,7 +462,7 @@ Class AU1x6507
 
             ' Close all the files in the directory
             autestReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
-            If autestReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.True Then
+            If autestReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return autestReadyState
             End If

@@ -72,12 +72,12 @@ Class AU1x6508
         Try
             Dim testReady As ReadyState
             testReady = My.Component.PreInit.initAU(MyBase.Resources)
-            If testReady.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.rsReady Then
+            If testReady.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return testReady
             End If
 
             testReady = My.Component.PreInit.IsValidApplication()
-            If testReady.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.rsReady Then
+            If testReady.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return testReady
             End If
@@ -116,7 +116,7 @@ Class AU1x6508
         Try
             Dim testReady As Client.Plugin.Base.AssignedUnit.ReadyState
             testReady = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
-            If testReady.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.rsReady Then
+            If testReady.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return testReady
             End If
@@ -163,7 +163,7 @@ Class AU1x6508
 
             Dim testReady As Client.Plugin.Base.AssignedUnit.ReadyState
             testReady = My.Component.InitComplete.CommonTasks()
-            If testReady.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.rsReady Then
+            If testReady.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return testReady
             End If
@@ -176,7 +176,7 @@ Class AU1x6508
 
 
             testReady = My.Component.InitComplete.FinalTasks()
-            If testReady.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.rsReady Then
+            If testReady.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return testReady
             End If
@@ -205,7 +205,7 @@ Class AU1x6508
 
             Dim testReady As Client.Plugin.Base.AssignedUnit.ReadyState
             testReady = My.Component.PreTest.CommonTasks()
-            If testReady.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.rsReady Then
+            If testReady.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return testReady
             End If
@@ -214,44 +214,44 @@ Class AU1x6508
 
             ' The checks below run in order, and the first one that is not ready is returned.
             testReady = My.Component.PreTest.IsDatabaseOpened(Paths.Item("File_DestinationName_1"), Paths)
-            If testReady.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.rsReady Then
+            If testReady.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return testReady
             End If
 
             testReady = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If testReady.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.rsReady Then
+            If testReady.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return testReady
             End If
 
             testReady = My.Component.PreTest.IsInEditMode(False)
-            If testReady.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.rsReady Then
+            If testReady.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return testReady
             End If
 
             testReady = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If testReady.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.rsReady Then
+            If testReady.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return testReady
             End If
 
             testReady = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), initFieldTable)
-            If testReady.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.rsReady Then
+            If testReady.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return testReady
             End If
 
             ' Takes the same two accepted report names that Test searches for.
             testReady = My.Component.PreTest.isLabelReportOK(My.Component.Resources.AuResources.GetStringValue("var_reportLabel1_Name"), My.Component.Resources.AuResources.GetStringValue("var_reportLabel2_Name"))
-            If testReady.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.rsReady Then
+            If testReady.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return testReady
             End If
 
             testReady = My.Component.PreTest.FinalTasks()
-            If testReady.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.rsReady Then
+            If testReady.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return testReady
             End If
@@ -301,7 +301,7 @@ Class AU1x6508
             If myReportExist = False Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.rsReady)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             Else
 
                 ' Application.Reports holds only open reports. myReportIsNotOpen is set True
@@ -326,7 +326,7 @@ Class AU1x6508
                 If existReport.RecordSource.ToLower <> My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name").ToLower Then
                     result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                     TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.rsReady)
+                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
 
                 ' Message D puts the actual detail control count in place of #1; with 6
@@ -335,7 +335,7 @@ Class AU1x6508
                     result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_D").Replace("#1", existReport.Section(Microsoft.Office.Interop.Access.AcSection.acDetail).Controls.Count.ToString)
                     TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
 
-                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.rsReady)
+                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
                 End If
 
@@ -346,7 +346,7 @@ Class AU1x6508
                 If existReport.Controls.Count <> 4 Then
                     result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
                     TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.rsReady)
+                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
 
                 Dim controlsOk As Boolean = True
@@ -373,7 +373,7 @@ Class AU1x6508
                 If controlsOk = False Then
                     result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_F")
                     TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_F")
-                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.rsReady)
+                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
 
                 ' Item(2) is the third control by position in the detail collection, whatever
@@ -384,7 +384,7 @@ Class AU1x6508
                 If CType(obj, Microsoft.Office.Interop.Access.TextBox).ControlSource <> "= "" """ Then
                     result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_E")
                     TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_E")
-                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.rsReady)
+                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                 Else
                     Dim fieldName, fieldCity, fieldTown, fieldCP As String
 
@@ -406,15 +406,15 @@ Class AU1x6508
                         ' pass only checks which fields are joined; spacing is checked later.
                         result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_J")
                         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_J")
-                        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.rsReady)
+                        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                     ElseIf fieldCity.ToLower <> My.Component.Resources.AuResources.GetStringValue("var_fieldAddress_Name").ToLower And fieldCity.ToLower <> ("=" & """" & """" & "&[" & My.Component.Resources.AuResources.GetStringValue("var_fieldAddress_Name").ToLower & "]") Then
                         result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_J")
                         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_J")
-                        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.rsReady)
+                        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                     ElseIf fieldTown.ToLower <> "="" """ And fieldTown.ToLower <> "= "" """ Then
                         result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_J")
                         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_J")
-                        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.rsReady)
+                        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                     ElseIf Not CBool(My.Component.Resources.AuResources.GetStringValue("var_bOrder_CpTown")) Then
                         ' Same three forms as for control 2, with town and postal code in
                         ' place of title and name.
@@ -422,13 +422,13 @@ Class AU1x6508
 
                             result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_J")
                             TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_J")
-                            Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.rsReady)
+                            Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                         End If
                     ElseIf CBool(My.Component.Resources.AuResources.GetStringValue("var_bOrder_CpTown")) Then
                         If fieldCP.ToLower <> ("=trim(" & My.Component.Resources.AuResources.GetStringValue("var_fieldCp_Name").ToLower & "&" & """" & """" & "&" & My.Component.Resources.AuResources.GetStringValue("var_fieldTown_Name").ToLower & ")") And fieldCP.ToLower <> ("=trim(" & My.Component.Resources.AuResources.GetStringValue("var_fieldCp_Name").ToLower & "&" & My.Component.Resources.AuResources.GetStringValue("var_fieldTown_Name").ToLower & ")") And fieldCP.ToLower <> ("=" & """" & """" & "&" & My.Component.Resources.AuResources.GetStringValue("var_fieldCp_Name").ToLower & "&" & """" & """" & "&" & My.Component.Resources.AuResources.GetStringValue("var_fieldTown_Name").ToLower) Then
                             result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_J")
                             TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_J")
-                            Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.rsReady)
+                            Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                         End If
 
                     End If
@@ -470,7 +470,7 @@ Class AU1x6508
 
                         result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_I")
                         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_I")
-                        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.rsReady)
+                        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                     End If
                 End If
 
@@ -479,19 +479,19 @@ Class AU1x6508
                 If countLevels = 0 Then
                     result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_G")
                     TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_G")
-                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.rsReady)
+                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
                 ElseIf countLevels > 1 Then
                     result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_H")
                     TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_H")
-                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.rsReady)
+                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
                 ElseIf existReport.OrderBy.Contains(",") And existReport.OrderByOn = True Then
                     ' A comma in an active OrderBy means the report sorts on more than one
                     ' field, which is rejected with H.
                     result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_H")
                     TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_H")
-                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.rsReady)
+                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
                 ElseIf Not hasControlSource(existReport.GroupLevel(0)) Then
                     ' When the group ControlSource cannot be read, the sort must come from
@@ -500,7 +500,7 @@ Class AU1x6508
                     If existReport.OrderBy.ToLower <> My.Component.Resources.AuResources.GetStringValue("var_fieldCp_Name").ToLower.Replace("[", "").Replace("]", "") Or existReport.OrderByOn = False Then
                         result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_H")
                         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_H")
-                        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.rsReady)
+                        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                     End If
                 ElseIf CType(existReport.GroupLevel(0), Microsoft.Office.Interop.Access.GroupLevel).ControlSource.ToLower <> My.Component.Resources.AuResources.GetStringValue("var_fieldCp_Name").ToLower.Replace("[", "").Replace("]", "") And existReport.OrderBy.ToLower <> My.Component.Resources.AuResources.GetStringValue("var_fieldCp_Name").ToLower.Replace("[", "").Replace("]", "") Or CType(existReport.GroupLevel(0), Microsoft.Office.Interop.Access.GroupLevel).ControlSource.ToLower <> My.Component.Resources.AuResources.GetStringValue("var_fieldCp_Name").ToLower.Replace("[", "").Replace("]", "") And existReport.OrderBy.ToLower <= My.Component.Resources.AuResources.GetStringValue("var_fieldCp_Name").ToLower.Replace("[", "").Replace("]", "") And existReport.OrderByOn = False Then
 
@@ -508,7 +508,7 @@ Class AU1x6508
                     ' compared with the group level ControlSource and with OrderBy.
                     result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_H")
                     TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_H")
-                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.rsReady)
+                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
 
                 ' Only reached when every check above has passed.
@@ -536,7 +536,7 @@ Class AU1x6508
             End If
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.rsReady)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 #End Region
     '------------------------------------------------------------------------------------------------
@@ -546,12 +546,12 @@ Class AU1x6508
         Try
             Dim testReady As Client.Plugin.Base.AssignedUnit.ReadyState
             testReady = My.Component.TestComplete.CommonTasks()
-            If testReady.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.rsReady Then
+            If testReady.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only rsNotReady from CommonTasks leads to closing the files in the working
                 ' folder before returning. Other non-ready states are returned directly.
-                If testReady.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.rsNotReady Then
+                If testReady.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     testReady = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-                    If testReady.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.rsReady Then
+                    If testReady.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return testReady
                     End If
@@ -567,7 +567,7 @@ Class AU1x6508
             My.Component.TestComplete.CloseWorkingFile(Paths.Item("File_DestinationName_1"), Paths)
 
             testReady = My.Component.TestComplete.CloseOtherFiles()
-            If testReady.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.rsReady Then
+            If testReady.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return testReady
             End If
@@ -575,7 +575,7 @@ Class AU1x6508
             My.Component.TestComplete.RestoreParamUser(userParameters)
 
             testReady = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-            If testReady.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.rsReady Then
+            If testReady.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return testReady
             End If

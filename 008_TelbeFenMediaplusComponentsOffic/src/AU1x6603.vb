@@ -71,7 +71,7 @@ Friend Class AU1x6603
 
             ' This early return does not call FinTrace, unlike the other returns in this
             ' method.
-            If state.ReadyState <> ReadyState.EnuReadyState.ReadyState_True Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return state
             End If
 
@@ -80,7 +80,7 @@ Friend Class AU1x6603
             '_____________________________________________________________________________________________
             state = My.Component.PreInit.IsValidApplication()
 
-            If state.ReadyState <> ReadyState.EnuReadyState.ReadyState_True Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return state
             End If
@@ -160,7 +160,7 @@ Friend Class AU1x6603
             '_____________________________________________________________________________________________
             Dim state As ReadyState = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
 
-            If state.ReadyState <> ReadyState.EnuReadyState.ReadyState_True Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "Init")
                 Return state
             End If
@@ -236,7 +236,7 @@ Friend Class AU1x6603
 
             Dim state As ReadyState = My.Component.InitComplete.CommonTasks()
 
-            If state.ReadyState <> ReadyState.EnuReadyState.ReadyState_True Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "InitComplete")
                 Return state
             End If
@@ -262,7 +262,7 @@ Friend Class AU1x6603
 
             state = My.Component.InitComplete.FinalTasks()
 
-            If state.ReadyState <> ReadyState.EnuReadyState.ReadyState_True Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "InitComplete")
                 Return state
             End If
@@ -308,7 +308,7 @@ Friend Class AU1x6603
 
             Dim state As ReadyState = My.Component.PreTest.CommonTasks()
 
-            If state.ReadyState <> ReadyState.EnuReadyState.ReadyState_True Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return state
             End If
@@ -321,7 +321,7 @@ Friend Class AU1x6603
             ' objects exist, then the query is open and active, then the query type and source
             ' are verified.
             state = My.Component.PreTest.IsDatabaseOpened(Paths("File_DestinationName_1"), Paths)
-            If state.ReadyState <> ReadyState.EnuReadyState.ReadyState_True Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return state
             End If
@@ -329,7 +329,7 @@ Friend Class AU1x6603
             state = My.Component.PreTest.isObjectExist(
                 My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"),
                 Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If state.ReadyState <> ReadyState.EnuReadyState.ReadyState_True Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return state
             End If
@@ -337,7 +337,7 @@ Friend Class AU1x6603
             state = My.Component.PreTest.isObjectExist(
                 My.Component.Resources.AuResources.GetStringValue("var_queryClients_Name"),
                 Microsoft.Office.Interop.Access.AcObjectType.acQuery)
-            If state.ReadyState <> ReadyState.EnuReadyState.ReadyState_True Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return state
             End If
@@ -345,7 +345,7 @@ Friend Class AU1x6603
             state = My.Component.PreTest.isObjectOpened(
                 My.Component.Resources.AuResources.GetStringValue("var_queryClients_Name"),
                 Microsoft.Office.Interop.Access.AcObjectType.acQuery)
-            If state.ReadyState <> ReadyState.EnuReadyState.ReadyState_True Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return state
             End If
@@ -353,13 +353,13 @@ Friend Class AU1x6603
             state = My.Component.PreTest.isObjectActivated(
                 My.Component.Resources.AuResources.GetStringValue("var_queryClients_Name"),
                 Microsoft.Office.Interop.Access.AcObjectType.acQuery)
-            If state.ReadyState <> ReadyState.EnuReadyState.ReadyState_True Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return state
             End If
 
             state = My.Component.PreTest.IsInEditMode(False)
-            If state.ReadyState <> ReadyState.EnuReadyState.ReadyState_True Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return state
             End If
@@ -367,7 +367,7 @@ Friend Class AU1x6603
             state = My.Component.PreTest.IsValidMode(
                 My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"),
                 Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If state.ReadyState <> ReadyState.EnuReadyState.ReadyState_True Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return state
             End If
@@ -375,14 +375,14 @@ Friend Class AU1x6603
             state = My.Component.PreTest.IsValidMode(
                 My.Component.Resources.AuResources.GetStringValue("var_queryClients_Name"),
                 Microsoft.Office.Interop.Access.AcObjectType.acQuery)
-            If state.ReadyState <> ReadyState.EnuReadyState.ReadyState_True Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return state
             End If
 
             state = My.Component.PreTest.TypeQueryOK(My.Component.Resources.AuResources.GetStringValue("var_queryClients_Name"),
                                                        Microsoft.Office.Interop.Access.Dao.QueryDefTypeEnum.dbQSelect)
-            If state.ReadyState <> ReadyState.EnuReadyState.ReadyState_True Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return state
             End If
@@ -390,7 +390,7 @@ Friend Class AU1x6603
             state = My.Component.PreTest.SourceQueryOK(
                 My.Component.Resources.AuResources.GetStringValue("var_queryClients_Name"),
                 My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"))
-            If state.ReadyState <> ReadyState.EnuReadyState.ReadyState_True Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return state
             End If
@@ -398,7 +398,7 @@ Friend Class AU1x6603
             state =
                 My.Component.PreTest.hasQueryField(My.Component.Resources.AuResources.GetStringValue("var_queryClients_Name"),
                                             My.Component.Resources.AuResources.GetStringValue("var_fieldDate_Name"))
-            If state.ReadyState <> ReadyState.EnuReadyState.ReadyState_True Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return state
             End If
@@ -406,14 +406,14 @@ Friend Class AU1x6603
             state =
                 My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"),
                                                initFieldTable)
-            If state.ReadyState <> ReadyState.EnuReadyState.ReadyState_True Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return state
             End If
 
             state = My.Component.PreTest.FinalTasks()
 
-            If state.ReadyState <> ReadyState.EnuReadyState.ReadyState_True Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return state
             End If
@@ -479,7 +479,7 @@ Friend Class AU1x6603
                 ' path.
                 testResult.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
                 TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_A")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyState_True)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
 
@@ -498,7 +498,7 @@ Friend Class AU1x6603
                     My.Component.Resources.AuResources.GetStringValue("var_fieldDate_Name").ToLower()) Then
                 testResult.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
                 TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_A")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyState_True)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
 
@@ -514,7 +514,7 @@ Friend Class AU1x6603
                 ' the date field can go on to be graded.
                 testResult.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_F")
                 TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_F")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyState_True)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' The table prefix and "where" are stripped, so "table.field" and a bare "field"
@@ -544,7 +544,7 @@ Friend Class AU1x6603
             If Not isDateOK Then
                 testResult.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_E")
                 TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_E")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyState_True)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' The expected date is always day 1 of the month and year read from the resources.
@@ -568,7 +568,7 @@ Friend Class AU1x6603
                 ' equality at the target date lands here.
                 testResult.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyState_True)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
 
@@ -584,7 +584,7 @@ Friend Class AU1x6603
                 ' the final check.
                 testResult.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyState_True)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             '_____________________________________________________________________________________________
@@ -600,7 +600,7 @@ Friend Class AU1x6603
                 ' earlier ones having returned.
                 testResult.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_D")
                 TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_D")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyState_True)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             '_____________________________________________________________________________________________
@@ -620,7 +620,7 @@ Friend Class AU1x6603
                 ' select the same rows.
                 testResult.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_E")
                 TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_E")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyState_True)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
 
@@ -651,7 +651,7 @@ Friend Class AU1x6603
 
         TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Ok")
 
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyState_True)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
 #End Region
@@ -664,13 +664,13 @@ Friend Class AU1x6603
         Try
             Dim state As ReadyState = My.Component.TestComplete.CommonTasks()
 
-            If state.ReadyState <> ReadyState.EnuReadyState.ReadyState_True Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' Only ReadyState_False still closes the files in the working folder before
                 ' returning. Any other state that is not True is returned without that
                 ' cleanup.
-                If state.ReadyState = ReadyState.EnuReadyState.ReadyState_False Then
+                If state.ReadyState = ReadyState.EnuReadyState.Ko Then
                     state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-                    If state.ReadyState <> ReadyState.EnuReadyState.ReadyState_True Then
+                    If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                         Return state
                     End If
@@ -687,7 +687,7 @@ Friend Class AU1x6603
             My.Component.TestComplete.CloseWorkingFile(Paths("File_DestinationName_1"), Paths)
 
             state = My.Component.TestComplete.CloseOtherFiles()
-            If state.ReadyState <> ReadyState.EnuReadyState.ReadyState_True Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return state
             End If
@@ -698,7 +698,7 @@ Friend Class AU1x6603
             My.Component.TestComplete.RestoreParamUser(savedUserParameters)
 
             state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-            If state.ReadyState <> ReadyState.EnuReadyState.ReadyState_True Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return state
             End If

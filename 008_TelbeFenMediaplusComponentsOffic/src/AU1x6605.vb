@@ -108,13 +108,13 @@ Friend Class AU1x6605
             Dim pioReadyState As ReadyState
 
             pioReadyState = My.Component.PreInit.initAU(Resources)
-            If Not pioReadyState.ReadyState = enuReadyState.READY Then
+            If Not pioReadyState.ReadyState = enuReadyState.Ok Then
                 Return pioReadyState
             End If
 
             'Vérification de l'application
             pioReadyState = My.Component.PreInit.IsValidApplication()
-            If Not pioReadyState.ReadyState = enuReadyState.READY Then
+            If Not pioReadyState.ReadyState = enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return pioReadyState
             End If
@@ -169,8 +169,8 @@ Friend Class AU1x6605
         Try
             Dim pioReadyState As ReadyState
 
-            pioReadyState = My.Component.Init.CommonTasks(Resources.AuResources)
-            If Not pioReadyState.ReadyState = enuReadyState.READY Then
+            pioReadyState = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
+            If Not pioReadyState.ReadyState = enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return pioReadyState
             End If
@@ -178,7 +178,7 @@ Friend Class AU1x6605
             pioFolderFullInfos = New FolderInfos()
             pioFolderFullInfos.SourceFolder = Paths.SourceFilePath
             pioFolderFullInfos.DestinationFolder = Paths.WorkingFolder
-            pioFileFullInfos = New FileInfos(Resources.AuResources.GetStringValue("File_SourceName_1"), Resources.AuResources.GetStringValue("File_DestinationName_1"))
+            pioFileFullInfos = New FileInfos(My.Component.Resources.AuResources.GetStringValue("File_SourceName_1"), My.Component.Resources.AuResources.GetStringValue("File_DestinationName_1"))
             pioFolderFullInfos.FileInfosList.Add(pioFileFullInfos)
 
             ' Copies the file named by File_SourceName_1 from the source folder into the
@@ -223,26 +223,26 @@ Friend Class AU1x6605
             Dim pioReadyState As ReadyState
 
             pioReadyState = My.Component.InitComplete.CommonTasks()
-            If Not pioReadyState.ReadyState = enuReadyState.READY Then
+            If Not pioReadyState.ReadyState = enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return pioReadyState
             End If
 
             ' True selects the query in the database window before it is opened.
-            ApplicationManager.Application.DoCmd.SelectObject(AcObjectType.acQuery, Resources.AuResources.GetStringValue("var_queryClients_Name"), True)
+            ApplicationManager.Application.DoCmd.SelectObject(AcObjectType.acQuery, My.Component.Resources.AuResources.GetStringValue("var_queryClients_Name"), True)
 
             ' Field names of the table are captured before the learner works. PreTest passes
             ' this list to FieldTableOK, so InitComplete must run first or the list stays
             ' empty.
-            initFieldTable = commonTools.getFields(Resources.AuResources.GetStringValue("var_tableClients_Name"), Tools.Common.paramField.name, True)
+            initFieldTable = commonTools.getFields(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), Tools.Common.paramField.name, True)
 
             ' Opens the query in datasheet view with editing allowed, as the learner's
             ' starting point.
-            ApplicationManager.Application.DoCmd.OpenQuery(Resources.AuResources.GetStringValue("var_queryClients_Name"), AcView.acViewNormal, AcOpenDataMode.acEdit)
+            ApplicationManager.Application.DoCmd.OpenQuery(My.Component.Resources.AuResources.GetStringValue("var_queryClients_Name"), AcView.acViewNormal, AcOpenDataMode.acEdit)
 
             'Final tasks
             pioReadyState = My.Component.InitComplete.FinalTasks()
-            If Not pioReadyState.ReadyState = enuReadyState.READY Then
+            If Not pioReadyState.ReadyState = enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return pioReadyState
             End If
@@ -274,7 +274,7 @@ Friend Class AU1x6605
             Dim pioReadyState As ReadyState
 
             pioReadyState = My.Component.PreTest.CommonTasks()
-            If Not pioReadyState.ReadyState = enuReadyState.READY Then
+            If Not pioReadyState.ReadyState = enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return pioReadyState
             End If
@@ -285,84 +285,84 @@ Friend Class AU1x6605
             ' is told of one problem at a time. Later checks assume earlier ones held; for
             ' instance, the query must exist before its type or source is read.
             pioReadyState = My.Component.PreTest.IsDatabaseOpened(Paths("File_DestinationName_1"), Paths)
-            If Not pioReadyState.ReadyState = enuReadyState.READY Then
+            If Not pioReadyState.ReadyState = enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return pioReadyState
             End If
 
-            pioReadyState = My.Component.PreTest.isObjectExist(Resources.AuResources.GetStringValue("var_tableClients_Name"), AcObjectType.acTable)
-            If Not pioReadyState.ReadyState = enuReadyState.READY Then
+            pioReadyState = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), AcObjectType.acTable)
+            If Not pioReadyState.ReadyState = enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return pioReadyState
             End If
 
-            pioReadyState = My.Component.PreTest.isObjectExist(Resources.AuResources.GetStringValue("var_queryClients_Name"), AcObjectType.acQuery)
-            If Not pioReadyState.ReadyState = enuReadyState.READY Then
+            pioReadyState = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("var_queryClients_Name"), AcObjectType.acQuery)
+            If Not pioReadyState.ReadyState = enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return pioReadyState
             End If
 
-            pioReadyState = My.Component.PreTest.isObjectOpened(Resources.AuResources.GetStringValue("var_queryClients_Name"), AcObjectType.acQuery)
-            If Not pioReadyState.ReadyState = enuReadyState.READY Then
+            pioReadyState = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("var_queryClients_Name"), AcObjectType.acQuery)
+            If Not pioReadyState.ReadyState = enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return pioReadyState
             End If
 
-            pioReadyState = My.Component.PreTest.isObjectActivated(Resources.AuResources.GetStringValue("var_queryClients_Name"), AcObjectType.acQuery)
-            If Not pioReadyState.ReadyState = enuReadyState.READY Then
+            pioReadyState = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("var_queryClients_Name"), AcObjectType.acQuery)
+            If Not pioReadyState.ReadyState = enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return pioReadyState
             End If
 
             pioReadyState = My.Component.PreTest.IsInEditMode(False)
-            If Not pioReadyState.ReadyState = enuReadyState.READY Then
+            If Not pioReadyState.ReadyState = enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return pioReadyState
             End If
 
-            pioReadyState = My.Component.PreTest.IsValidMode(Resources.AuResources.GetStringValue("var_tableClients_Name"), AcObjectType.acTable)
-            If Not pioReadyState.ReadyState = enuReadyState.READY Then
+            pioReadyState = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), AcObjectType.acTable)
+            If Not pioReadyState.ReadyState = enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return pioReadyState
             End If
-            pioReadyState = My.Component.PreTest.IsValidMode(Resources.AuResources.GetStringValue("var_queryClients_Name"), AcObjectType.acQuery)
-            If Not pioReadyState.ReadyState = enuReadyState.READY Then
+            pioReadyState = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("var_queryClients_Name"), AcObjectType.acQuery)
+            If Not pioReadyState.ReadyState = enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return pioReadyState
             End If
 
             ' Only a select query passes. Any other query type stops PreTest here.
-            pioReadyState = My.Component.PreTest.TypeQueryOK(Resources.AuResources.GetStringValue("var_queryClients_Name"), Microsoft.Office.Interop.Access.Dao.QueryDefTypeEnum.dbQSelect)
-            If Not pioReadyState.ReadyState = enuReadyState.READY Then
+            pioReadyState = My.Component.PreTest.TypeQueryOK(My.Component.Resources.AuResources.GetStringValue("var_queryClients_Name"), Microsoft.Office.Interop.Access.Dao.QueryDefTypeEnum.dbQSelect)
+            If Not pioReadyState.ReadyState = enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return pioReadyState
             End If
-            pioReadyState = My.Component.PreTest.SourceQueryOK(Resources.AuResources.GetStringValue("var_queryClients_Name"), Resources.AuResources.GetStringValue("var_tableClients_Name"))
-            If Not pioReadyState.ReadyState = enuReadyState.READY Then
-                TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
-                Return pioReadyState
-            End If
-
-            pioReadyState = My.Component.PreTest.hasQueryField(Resources.AuResources.GetStringValue("var_queryClients_Name"), Resources.AuResources.GetStringValue("var_fieldDate_Name"))
-            If Not pioReadyState.ReadyState = enuReadyState.READY Then
+            pioReadyState = My.Component.PreTest.SourceQueryOK(My.Component.Resources.AuResources.GetStringValue("var_queryClients_Name"), My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"))
+            If Not pioReadyState.ReadyState = enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return pioReadyState
             End If
 
-            pioReadyState = My.Component.PreTest.hasQueryField(Resources.AuResources.GetStringValue("var_queryClients_Name"), Resources.AuResources.GetStringValue("var_fieldTown_Name"))
-            If Not pioReadyState.ReadyState = enuReadyState.READY Then
+            pioReadyState = My.Component.PreTest.hasQueryField(My.Component.Resources.AuResources.GetStringValue("var_queryClients_Name"), My.Component.Resources.AuResources.GetStringValue("var_fieldDate_Name"))
+            If Not pioReadyState.ReadyState = enuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
+                Return pioReadyState
+            End If
+
+            pioReadyState = My.Component.PreTest.hasQueryField(My.Component.Resources.AuResources.GetStringValue("var_queryClients_Name"), My.Component.Resources.AuResources.GetStringValue("var_fieldTown_Name"))
+            If Not pioReadyState.ReadyState = enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return pioReadyState
             End If
             'Vérification du paramétrage de la table Client
-            pioReadyState = My.Component.PreTest.FieldTableOK(Resources.AuResources.GetStringValue("var_tableClients_Name"), initFieldTable)
-            If Not pioReadyState.ReadyState = enuReadyState.READY Then
+            pioReadyState = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), initFieldTable)
+            If Not pioReadyState.ReadyState = enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return pioReadyState
             End If
 
             pioReadyState = My.Component.PreTest.FinalTasks()
-            If Not pioReadyState.ReadyState = enuReadyState.READY Then
+            If Not pioReadyState.ReadyState = enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return pioReadyState
             End If
@@ -395,14 +395,14 @@ Friend Class AU1x6605
         TraceHelp.DebutTrace(Me.GetType.ToString, "Test")
         Try
             'Vérification de la requête
-            Dim Query As Microsoft.Office.Interop.Access.Dao.QueryDef = ApplicationManager.Application.CurrentDb.QueryDefs.Item(Resources.AuResources.GetStringValue("var_queryClients_Name"))
+            Dim Query As Microsoft.Office.Interop.Access.Dao.QueryDef = ApplicationManager.Application.CurrentDb.QueryDefs.Item(My.Component.Resources.AuResources.GetStringValue("var_queryClients_Name"))
 
             'Determine la condition
             Dim condition As String = queryTools.formatSQLString(queryTools.getSQLCondition(Query), False, False)
 
             ' A resource value that CInt cannot parse, or a month outside 1 to 12, throws here
             ' and is reported as AU1x6605_Test_Error.
-            Dim oneDate As New DateTime(CInt(Resources.AuResources.GetStringValue("var_DateYear")), CInt(Resources.AuResources.GetStringValue("var_DateMonth")), 1)
+            Dim oneDate As New DateTime(CInt(My.Component.Resources.AuResources.GetStringValue("var_DateYear")), CInt(My.Component.Resources.AuResources.GetStringValue("var_DateMonth")), 1)
 
             ' Access SQL date literals are month/day/year. The day is always 1 and Integer
             ' parts carry no leading zeros, so year 2006 and month 3 give #3/1/2006#. The
@@ -413,10 +413,10 @@ Friend Class AU1x6605
             ' This runs before any criteria are counted, so a missing or differently written
             ' start date always gives response A, whatever else the query holds. The
             ' comparison is case-insensitive on both sides.
-            If condition.ToLower.IndexOf(Resources.AuResources.GetStringValue("var_fieldDate_Name").ToLower & ">=" & chaine) = -1 Then
-                result.Message = Resources.AuResources.GetStringValue("Html_Response_A")
+            If condition.ToLower.IndexOf(My.Component.Resources.AuResources.GetStringValue("var_fieldDate_Name").ToLower & ">=" & chaine) = -1 Then
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return New ReadyState(enuReadyState.READY)
+                Return New ReadyState(enuReadyState.Ok)
             End If
 
             ' Zero gives response C and more than one gives F. Only a count of exactly one
@@ -424,55 +424,55 @@ Friend Class AU1x6605
             Dim nbCriterias As Integer = queryTools.countCriterias(condition)
 
             If nbCriterias = 0 Then
-                result.Message = Resources.AuResources.GetStringValue("Html_Response_C")
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New ReadyState(enuReadyState.READY)
+                Return New ReadyState(enuReadyState.Ok)
             ElseIf nbCriterias > 1 Then
-                result.Message = Resources.AuResources.GetStringValue("Html_Response_F")
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_F")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_F")
-                Return New ReadyState(enuReadyState.READY)
+                Return New ReadyState(enuReadyState.Ok)
             End If
 
             Dim tableTemp As List(Of String()) = queryTools.getCriteriasInCondition(condition)
 
             'Si troisieme requete
-            If tableTemp(0)(1).ToLower.Contains(Resources.AuResources.GetStringValue("var_fieldDate_Name").ToLower) And (tableTemp(1)(1).ToLower.Contains(Resources.AuResources.GetStringValue("var_fieldDate_Name").ToLower)) Then
-                result.Message = Resources.AuResources.GetStringValue("Html_Response_B")
+            If tableTemp(0)(1).ToLower.Contains(My.Component.Resources.AuResources.GetStringValue("var_fieldDate_Name").ToLower) And (tableTemp(1)(1).ToLower.Contains(My.Component.Resources.AuResources.GetStringValue("var_fieldDate_Name").ToLower)) Then
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New ReadyState(enuReadyState.READY)
+                Return New ReadyState(enuReadyState.Ok)
             End If
 
             'Si aucun critere ne porte sur la ville
-            If (tableTemp(0)(1).ToLower.Contains(Resources.AuResources.GetStringValue("var_fieldTown_Name").ToLower) = False) And (tableTemp(1)(1).ToLower.Contains(Resources.AuResources.GetStringValue("var_fieldTown_Name").ToLower) = False) Then
-                result.Message = Resources.AuResources.GetStringValue("Html_Response_C")
+            If (tableTemp(0)(1).ToLower.Contains(My.Component.Resources.AuResources.GetStringValue("var_fieldTown_Name").ToLower) = False) And (tableTemp(1)(1).ToLower.Contains(My.Component.Resources.AuResources.GetStringValue("var_fieldTown_Name").ToLower) = False) Then
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New ReadyState(enuReadyState.READY)
+                Return New ReadyState(enuReadyState.Ok)
             End If
 
             'On signale si le dernier elt est un OR
             If (tableTemp(1)(0).ToLower = "or") Then
-                result.Message = Resources.AuResources.GetStringValue("Html_Response_E")
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_E")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_E")
-                Return New ReadyState(enuReadyState.READY)
+                Return New ReadyState(enuReadyState.Ok)
             End If
 
             ' Four accepted shapes, with the town and date criteria in either order: town="x"
             ' or town like "x" with the town in double quotes, together with date>=literal.
             ' Single quotes, other spacing around "=", or another date form all fall through
             ' to response D.
-            If Not ((tableTemp(0)(1).ToString.ToLower.Contains(Resources.AuResources.GetStringValue("var_fieldTown_Name").ToLower & "=" & """" & Resources.AuResources.GetStringValue("var_townCriteria").ToLower & """")) And (tableTemp(1)(1).ToString.ToLower.Contains(Resources.AuResources.GetStringValue("var_fieldDate_Name").ToLower & ">=" & chaine))) _
-                And Not ((tableTemp(1)(1).ToString.ToLower.Contains(Resources.AuResources.GetStringValue("var_fieldTown_Name").ToLower & "=" & """" & Resources.AuResources.GetStringValue("var_townCriteria").ToLower & """")) And (tableTemp(0)(1).ToString.ToLower.Contains(Resources.AuResources.GetStringValue("var_fieldDate_Name").ToLower & ">=" & chaine))) _
-                And Not ((tableTemp(0)(1).ToString.ToLower.Contains(Resources.AuResources.GetStringValue("var_fieldTown_Name").ToLower & " like " & """" & Resources.AuResources.GetStringValue("var_townCriteria").ToLower & """")) And (tableTemp(1)(1).ToString.ToLower.Contains(Resources.AuResources.GetStringValue("var_fieldDate_Name").ToLower & ">=" & chaine))) _
-                And Not ((tableTemp(1)(1).ToString.ToLower.Contains(Resources.AuResources.GetStringValue("var_fieldTown_Name").ToLower & " like " & """" & Resources.AuResources.GetStringValue("var_townCriteria").ToLower & """")) And (tableTemp(0)(1).ToString.ToLower.Contains(Resources.AuResources.GetStringValue("var_fieldDate_Name").ToLower & ">=" & chaine))) Then
-                result.Message = Resources.AuResources.GetStringValue("Html_Response_D")
+            If Not ((tableTemp(0)(1).ToString.ToLower.Contains(My.Component.Resources.AuResources.GetStringValue("var_fieldTown_Name").ToLower & "=" & """" & My.Component.Resources.AuResources.GetStringValue("var_townCriteria").ToLower & """")) And (tableTemp(1)(1).ToString.ToLower.Contains(My.Component.Resources.AuResources.GetStringValue("var_fieldDate_Name").ToLower & ">=" & chaine))) _
+                And Not ((tableTemp(1)(1).ToString.ToLower.Contains(My.Component.Resources.AuResources.GetStringValue("var_fieldTown_Name").ToLower & "=" & """" & My.Component.Resources.AuResources.GetStringValue("var_townCriteria").ToLower & """")) And (tableTemp(0)(1).ToString.ToLower.Contains(My.Component.Resources.AuResources.GetStringValue("var_fieldDate_Name").ToLower & ">=" & chaine))) _
+                And Not ((tableTemp(0)(1).ToString.ToLower.Contains(My.Component.Resources.AuResources.GetStringValue("var_fieldTown_Name").ToLower & " like " & """" & My.Component.Resources.AuResources.GetStringValue("var_townCriteria").ToLower & """")) And (tableTemp(1)(1).ToString.ToLower.Contains(My.Component.Resources.AuResources.GetStringValue("var_fieldDate_Name").ToLower & ">=" & chaine))) _
+                And Not ((tableTemp(1)(1).ToString.ToLower.Contains(My.Component.Resources.AuResources.GetStringValue("var_fieldTown_Name").ToLower & " like " & """" & My.Component.Resources.AuResources.GetStringValue("var_townCriteria").ToLower & """")) And (tableTemp(0)(1).ToString.ToLower.Contains(My.Component.Resources.AuResources.GetStringValue("var_fieldDate_Name").ToLower & ">=" & chaine))) Then
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_D")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
-                Return New ReadyState(enuReadyState.READY)
+                Return New ReadyState(enuReadyState.Ok)
             End If
 
             'Fin des Vérifications
 
             result.Score = 100
-            result.Message = Resources.AuResources.HtmlWellDone
+            result.Message = My.Component.Resources.AuResources.HtmlWellDone
         Catch pioWindowsAppEx As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "Test")
             Throw
@@ -484,7 +484,7 @@ Friend Class AU1x6605
             Throw pioWindowsAppEx
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New ReadyState(enuReadyState.READY)
+        Return New ReadyState(enuReadyState.Ok)
     End Function
 
     ''' --------------------------------------------------------------------
@@ -501,12 +501,12 @@ Friend Class AU1x6605
             Dim pioReadyState As ReadyState
 
             pioReadyState = My.Component.TestComplete.CommonTasks()
-            If pioReadyState.ReadyState <> ReadyState.enuReadyState.READY Then
-                ' On NOK_CANCEL_ALL the files in the working folder are still closed before
+            If pioReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
+                ' On Ko the files in the working folder are still closed before
                 ' returning. Any other non-READY state returns at once and leaves them open.
-                If pioReadyState.ReadyState = ReadyState.enuReadyState.NOK_CANCEL_ALL Then
+                If pioReadyState.ReadyState = AssignedUnit.ReadyState.enuReadyState.Ko Then
                     Dim etatFermetureFichiers As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-                    If Not etatFermetureFichiers.ReadyState = ReadyState.enuReadyState.READY Then
+                    If Not etatFermetureFichiers.ReadyState = AssignedUnit.ReadyState.enuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return etatFermetureFichiers
                     End If
@@ -522,7 +522,7 @@ Friend Class AU1x6605
             My.Component.TestComplete.CloseWorkingFile(Paths("File_DestinationName_1"), Paths)
 
             pioReadyState = My.Component.TestComplete.CloseOtherFiles()
-            If pioReadyState.ReadyState <> enuReadyState.READY Then
+            If pioReadyState.ReadyState <> enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return pioReadyState
             End If
@@ -532,7 +532,7 @@ Friend Class AU1x6605
             My.Component.TestComplete.RestoreParamUser(userParams)
 
             pioReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-            If pioReadyState.ReadyState <> enuReadyState.READY Then
+            If pioReadyState.ReadyState <> enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return pioReadyState
             End If

@@ -102,11 +102,11 @@ Friend Class AU1x6606
             Dim rs As ReadyState = My.Component.PreInit.initAU(Resources)
             ' Any non-Ready state stops the phase at once. The later steps and the base
             ' PreInit are skipped.
-            If rs.ReadyState <> ReadyState.EnuReadyState.Ready Then Return rs
+            If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then Return rs
 
             ' Vérifier que l'application est paramétrée correctement
             rs = My.Component.PreInit.IsValidApplication()
-            If rs.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return rs
             End If
@@ -170,7 +170,7 @@ Friend Class AU1x6606
         Try
             'Clôture de l'application et vidage des dossiers
             Dim rs As ReadyState = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
-            If rs.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
                 Return rs
             End If
@@ -235,7 +235,7 @@ Friend Class AU1x6606
 
             ' Réalisation des tâches communes à tous les InitComplete, à appeler systématiquement en premier
             Dim rs As ReadyState = My.Component.InitComplete.CommonTasks()
-            If rs.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return rs
             End If
@@ -251,7 +251,7 @@ Friend Class AU1x6606
             My.Component.ApplicationManager.Application.DoCmd.OpenQuery(My.Component.Resources.AuResources.GetStringValue("var_queryClients_Name"), AcView.acViewDesign, AcOpenDataMode.acEdit)
             ' Tâches finales : à mettre dans tous les InitComplete, toujours appelé en dernier dans try
             rs = My.Component.InitComplete.FinalTasks()
-            If rs.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return rs
             End If
@@ -291,7 +291,7 @@ Friend Class AU1x6606
         Try
             ' Réalisation des tâches communes à tous les PreTest, à appeler systématiquement en premier
             Dim rs As ReadyState = My.Component.PreTest.CommonTasks()
-            If rs.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return rs
             End If
@@ -304,56 +304,56 @@ Friend Class AU1x6606
             ' Each check returns the first non-Ready state as it is, so the order decides
             ' which message the learner sees. Existence is checked before open, active and
             ' mode. The query type is checked before its source table and fields.
-            If rs.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return rs
             End If
 
             'check object exist
             rs = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), AcObjectType.acTable)
-            If rs.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return rs
             End If
 
             'check object exist
             rs = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("var_queryClients_Name"), AcObjectType.acQuery)
-            If rs.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return rs
             End If
 
             'check object is opened
             rs = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("var_queryClients_Name"), AcObjectType.acQuery)
-            If rs.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return rs
             End If
 
             're-activate cursor window
             rs = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("var_queryClients_Name"), AcObjectType.acQuery)
-            If rs.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return rs
             End If
 
             ' Check mode edition
             rs = My.Component.PreTest.IsInEditMode(False)
-            If rs.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return rs
             End If
 
             ' Check mode normal
             rs = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), AcObjectType.acTable)
-            If rs.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return rs
             End If
 
             ' Check mode normal
             rs = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("var_queryClients_Name"), AcObjectType.acQuery)
-            If rs.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return rs
             End If
@@ -362,28 +362,28 @@ Friend Class AU1x6606
             rs = My.Component.PreTest.TypeQueryOK(My.Component.Resources.AuResources.GetStringValue("var_queryClients_Name"), Dao.QueryDefTypeEnum.dbQSelect)
             ' Test parses the query's SQL condition, so only a select query is allowed
             ' through.
-            If rs.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return rs
             End If
 
             'Check if the query source table is the good one
             rs = My.Component.PreTest.SourceQueryOK(My.Component.Resources.AuResources.GetStringValue("var_queryClients_Name"), My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"))
-            If rs.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return rs
             End If
 
             'Check if the query has needed fields
             rs = My.Component.PreTest.hasQueryField(My.Component.Resources.AuResources.GetStringValue("var_queryClients_Name"), My.Component.Resources.AuResources.GetStringValue("var_fieldDate_Name"))
-            If rs.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return rs
             End If
 
             'Check if the query has needed fields
             rs = My.Component.PreTest.hasQueryField(My.Component.Resources.AuResources.GetStringValue("var_queryClients_Name"), My.Component.Resources.AuResources.GetStringValue("var_fieldTown_Name"))
-            If rs.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return rs
             End If
@@ -392,14 +392,14 @@ Friend Class AU1x6606
             rs = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), initFieldTable)
             ' initFieldTable is the list captured in InitComplete, when the query opened. This
             ' compares the table as it is now against that list.
-            If rs.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return rs
             End If
 
             ' Tâches finales : à mettre dans tous les PreTest, toujours appelé en dernier dans try
             rs = My.Component.PreTest.FinalTasks()
-            If rs.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return rs
             End If
@@ -481,7 +481,7 @@ Friend Class AU1x6606
                 ' A wrong answer is still returned as Ready. The verdict travels in
                 ' result.Message, and Score stays at the default of the new Result. Only
                 ' exceptions mean the test itself failed.
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             'get all the condition lines
@@ -501,7 +501,7 @@ Friend Class AU1x6606
                     result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
 
                     TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
-                    Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                    Return New ReadyState(ReadyState.EnuReadyState.Ok)
                 End If
             Next
 
@@ -518,7 +518,7 @@ Friend Class AU1x6606
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
 
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_A")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             'Test 4 logic condition
@@ -529,7 +529,7 @@ Friend Class AU1x6606
                     result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
 
                     TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_C")
-                    Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                    Return New ReadyState(ReadyState.EnuReadyState.Ok)
                 End If
             Next
             ' Exactly three criteria are required: town, lower date bound and upper date
@@ -538,7 +538,7 @@ Friend Class AU1x6606
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
 
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_C")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
             ' Only the second and third connectors are checked. The first criterion's
             ' connector is never read. With the count fixed at 3, both indexes exist.
@@ -546,7 +546,7 @@ Friend Class AU1x6606
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
 
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_C")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             'Test 5 : date and territory criterias are right
@@ -597,7 +597,7 @@ Friend Class AU1x6606
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
 
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_C")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' This is the only place a score is set. All earlier returns leave the default
@@ -624,7 +624,7 @@ Friend Class AU1x6606
         End Try
 
         TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
-        Return New ReadyState(ReadyState.EnuReadyState.Ready)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
     End Function
 
     ''' <summary>
@@ -641,12 +641,12 @@ Friend Class AU1x6606
 
             ' Avertir que l'on vient de terminer le testcomplete
             Dim rs = My.Component.TestComplete.CommonTasks()
-            If rs.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' A NotReady result still closes files left in the working folder before
                 ' returning. Any other non-Ready state returns without closing them.
-                If rs.ReadyState = ReadyState.EnuReadyState.NotReady Then
+                If rs.ReadyState = ReadyState.EnuReadyState.Ko Then
                     Dim rsClose As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
-                    If rsClose.ReadyState <> ReadyState.EnuReadyState.Ready Then
+                    If rsClose.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return rsClose
                     End If
@@ -664,7 +664,7 @@ Friend Class AU1x6606
 
             'close other files
             rs = My.Component.TestComplete.CloseOtherFiles()
-            If rs.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return rs
             End If
@@ -676,7 +676,7 @@ Friend Class AU1x6606
             rs = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
             ' Files still open in the working folder are closed before the final tasks run. On
             ' failure, the final tasks are skipped.
-            If rs.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return rs
             End If

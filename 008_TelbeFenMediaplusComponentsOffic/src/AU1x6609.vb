@@ -686,9 +686,9 @@ Class AU1x6609
                udtResult = My.Component.TestComplete.CommonTasks()
                If (udtResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                    ' A skipped unit still closes the files left in the working folder. If that
-                   ' close fails, its result is returned instead of Skipped. Neither database nor
+                   ' close fails, its result is returned instead of Ko. Neither database nor
                    ' user parameters are restored on this path.
-                   If (udtResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Skipped) Then
+                   If (udtResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko) Then
                        Dim udtCloseResult As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                        If (udtCloseResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                            Tools.TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")

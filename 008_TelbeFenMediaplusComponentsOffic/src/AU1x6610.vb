@@ -81,13 +81,13 @@ Friend Class AU1x6610
         Try
             'Initialise les paramètres communs de l'application
             Dim state As ReadyState = My.Component.PreInit.initAU(Resources)
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return state
             End If
 
             'Teste le type d'application Access
             state = My.Component.PreInit.IsValidApplication()
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return state
             End If
@@ -121,7 +121,7 @@ Friend Class AU1x6610
         Dim folderInfo As FolderInfos
         Try
             Dim state As ReadyState = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return state
             End If
@@ -161,7 +161,7 @@ Friend Class AU1x6610
 
         Try
             Dim state As ReadyState = My.Component.InitComplete.CommonTasks()
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return state
             End If
@@ -174,7 +174,7 @@ Friend Class AU1x6610
             My.Component.ApplicationManager.Application.DoCmd.OpenQuery(My.Component.Resources.AuResources.GetStringValue("var_queryCompteDept_Name"), AcView.acViewDesign, AcOpenDataMode.acEdit)
             state = My.Component.InitComplete.FinalTasks()
 
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return state
             End If
@@ -202,7 +202,7 @@ Friend Class AU1x6610
 
         Try
             Dim state As ReadyState = My.Component.PreTest.CommonTasks()
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
@@ -211,76 +211,76 @@ Friend Class AU1x6610
 
             'la base est ouverte ?
             state = My.Component.PreTest.IsDatabaseOpened(Me.Paths("File_DestinationName_1"), Me.Paths)
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
             'la table clients existe ?
             state = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), AcObjectType.acTable)
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
             'la requete existe ?
             state = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("var_queryCompteDept_Name"), AcObjectType.acQuery)
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
             'la requete est ouverte ?
             state = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("var_queryCompteDept_Name"), AcObjectType.acQuery)
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
             'la requete est active ?
             state = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("var_queryCompteDept_Name"), AcObjectType.acQuery)
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
             'le document est vérrouillé ?
             state = My.Component.PreTest.IsInEditMode(False)
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
             'mode validé ?
             state = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), AcObjectType.acTable)
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
             'mode validé ?
             state = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("var_queryCompteDept_Name"), AcObjectType.acQuery)
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
             'type de la requete ok ?
             state = My.Component.PreTest.TypeQueryOK(My.Component.Resources.AuResources.GetStringValue("var_queryCompteDept_Name"), QueryDefTypeEnum.dbQSelect)
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
             'source ok ?
             state = My.Component.PreTest.SourceQueryOK(My.Component.Resources.AuResources.GetStringValue("var_queryCompteDept_Name"), My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"))
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
             'champs de la table ok ?
             state = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), initFieldTable)
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
             state = My.Component.PreTest.FinalTasks()
 
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
@@ -321,7 +321,7 @@ Friend Class AU1x6610
             If fields.Count = 0 Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' The count check runs on the lowercased text from formatSQLString and passes if
@@ -334,7 +334,7 @@ Friend Class AU1x6610
                 And (Not myQuery.formatSQLString(Query.SQL, False, False).ToLower.Contains("count" & My.Component.Resources.AuResources.GetStringValue("var_fieldCodeCli_Name").ToLower & " as ")) Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             'erreur : la requete contient un des champs de la table clients
@@ -354,7 +354,7 @@ Friend Class AU1x6610
 
                     result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
                     TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                    Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                    Return New ReadyState(ReadyState.EnuReadyState.Ok)
                 End If
             Next
 
@@ -362,14 +362,14 @@ Friend Class AU1x6610
             If myQuery.hasCondition(Query) Or myQuery.hasHaving(Query) Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             'erreur : la requete ne contient pas de regroupement
             If Not myQuery.hasGroup(Query) Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_D")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             'erreur : le regroupement ne contient pas le champ 'Département' 
@@ -377,14 +377,14 @@ Friend Class AU1x6610
                 And (Not myQuery.getGroups(Query).Contains(My.Component.Resources.AuResources.GetStringValue("var_fieldDepartement_Name").ToLower)) Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_D")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             'erreur : la requete ne contient pas le champs "Departement" 
             If Not fields.Contains(My.Component.Resources.AuResources.GetStringValue("var_fieldDepartement_Name")) Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_E")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_E")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' The score is set only here. Every failure path returns with the Score of the
@@ -403,7 +403,7 @@ Friend Class AU1x6610
             Throw waExp
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New ReadyState(ReadyState.EnuReadyState.Ready)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As ReadyState
@@ -411,12 +411,12 @@ Friend Class AU1x6610
 
         Try
             Dim state As ReadyState = My.Component.TestComplete.CommonTasks()
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' Only on a Warning are the working-folder files closed before the state is
                 ' returned. Any other non-Ready state returns with the files left as they are.
-                If state.ReadyState = ReadyState.EnuReadyState.Warning Then
+                If state.ReadyState = ReadyState.EnuReadyState.Ko Then
                     Dim closeState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
-                    If closeState.ReadyState <> ReadyState.EnuReadyState.Ready Then
+                    If closeState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return closeState
                     End If
@@ -434,7 +434,7 @@ Friend Class AU1x6610
 
             'Fermer tous les autres documents
             state = My.Component.TestComplete.CloseOtherFiles()
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return state
             End If
@@ -445,7 +445,7 @@ Friend Class AU1x6610
             'Vide le répertoire source des documents Jalralor s'il s'y trouve
 
             state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
-            If state.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return state
             End If

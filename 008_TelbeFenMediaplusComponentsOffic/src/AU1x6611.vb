@@ -72,13 +72,13 @@ Friend Class AU1x6611
             ' The resource check runs first; a non-READY state here ends PreInit before the
             ' working folder is emptied or any parameter is saved.
             state = My.Component.PreInit.initAU(Resources)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return state
             End If
 
 
             state = My.Component.PreInit.IsValidApplication()
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, NameOf(PreInit))
                 Return state
             End If
@@ -126,7 +126,7 @@ Friend Class AU1x6611
 
 
             state = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, NameOf(Init))
                 Return state
             End If
@@ -176,7 +176,7 @@ Friend Class AU1x6611
 
             'call the commontasks
             state = My.Component.InitComplete.CommonTasks()
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, NameOf(InitComplete))
                 Return state
             End If
@@ -191,7 +191,7 @@ Friend Class AU1x6611
 
             'Final task
             state = My.Component.InitComplete.FinalTasks()
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, NameOf(InitComplete))
                 Return state
             End If
@@ -217,7 +217,7 @@ Friend Class AU1x6611
             Dim state As AssignedUnit.ReadyState
 
             state = My.Component.PreTest.CommonTasks()
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, NameOf(PreTest))
                 Return state
             End If
@@ -226,7 +226,7 @@ Friend Class AU1x6611
 
             'verify that the file is opened
             state = My.Component.PreTest.IsDatabaseOpened(Paths("File_DestinationName_1"), Paths)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, NameOf(PreTest))
                 Return state
             End If
@@ -234,7 +234,7 @@ Friend Class AU1x6611
             'verify that the object exists in the database
             state = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"),
                                                         AcObjectType.acTable)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, NameOf(PreTest))
                 Return state
             End If
@@ -242,7 +242,7 @@ Friend Class AU1x6611
             'verify that the object exists in the database
             state = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("var_queryCompteDept_Name"),
                                                         AcObjectType.acQuery)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, NameOf(PreTest))
                 Return state
             End If
@@ -250,7 +250,7 @@ Friend Class AU1x6611
             'verify that the object is closed
             state = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("var_queryCompteDept_Name"),
                                                        AcObjectType.acQuery)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, NameOf(PreTest))
                 Return state
             End If
@@ -260,7 +260,7 @@ Friend Class AU1x6611
 
             state = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("var_queryCompteDept_Name"),
                                                  AcObjectType.acQuery)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, NameOf(PreTest))
                 Return state
             End If
@@ -268,7 +268,7 @@ Friend Class AU1x6611
 
             ' verify if the mode is not the design mode
             state = My.Component.PreTest.IsInEditMode(False)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, NameOf(PreTest))
                 Return state
             End If
@@ -276,7 +276,7 @@ Friend Class AU1x6611
             ' verify if the object is opened in design mode instead edit mode 
             state = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"),
                                                             AcObjectType.acTable)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, NameOf(PreTest))
                 Return state
             End If
@@ -284,7 +284,7 @@ Friend Class AU1x6611
             'verify if the object is opened in design mode instead edit mode 
             state = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("var_queryCompteDept_Name"),
                                                            AcObjectType.acQuery)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, NameOf(PreTest))
                 Return state
             End If
@@ -292,7 +292,7 @@ Friend Class AU1x6611
             'verify the type of the query
             state = My.Component.PreTest.TypeQueryOK(My.Component.Resources.AuResources.GetStringValue("var_queryCompteDept_Name"),
                                                      Dao.QueryDefTypeEnum.dbQSelect)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, NameOf(PreTest))
                 Return state
             End If
@@ -300,21 +300,21 @@ Friend Class AU1x6611
             'verify the source query
             state = My.Component.PreTest.SourceQueryOK(My.Component.Resources.AuResources.GetStringValue("var_queryCompteDept_Name"),
                                                            My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"))
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, NameOf(PreTest))
                 Return state
             End If
 
             'verify if the first field of the table is code
             state = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), initFieldTable)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, NameOf(PreTest))
                 Return state
             End If
 
             'final task
             state = My.Component.PreTest.FinalTasks()
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, NameOf(PreTest))
                 Return state
             End If
@@ -357,7 +357,7 @@ Friend Class AU1x6611
             If Not myQuery.hasGroup(dbSet) Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
                 TraceHelp.FinTrace(Me.GetType.ToString, NameOf(Test), "Html_Response_A")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.READY)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'test - number of fields _ close
@@ -370,7 +370,7 @@ Friend Class AU1x6611
             If listFields.Count <> 3 And listFields.Count <> 2 Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString, NameOf(Test), "Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.READY)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' VB And does not short-circuit and needs all three operands true. Message C
@@ -382,7 +382,7 @@ Friend Class AU1x6611
        Not myQuery.formatSQLString(dbSet.SQL, False, False).ToLower().Contains(My.Component.Resources.AuResources.GetStringValue("var_fieldDate_Name").ToLower()) Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString, NameOf(Test), "Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.READY)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'Instructions specifics to the Assigned Unit
@@ -403,7 +403,7 @@ Friend Class AU1x6611
                 ' matches.
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_D")
                 TraceHelp.FinTrace(Me.GetType.ToString, NameOf(Test), "Html_Response_D")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.READY)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
 
@@ -412,7 +412,7 @@ Friend Class AU1x6611
             If Not myQuery.formatSQLString(dbSet.SQL, False, False).ToLower().Contains(My.Component.Resources.AuResources.GetStringValue("var_fieldDate_Name").ToLower()) Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, NameOf(Test), "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.READY)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             'verify the group by
             If Not myQuery.getGroups(dbSet).Contains(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name").ToLower() + "." + My.Component.Resources.AuResources.GetStringValue("var_fieldDepartement_Name").ToLower()) And
@@ -422,7 +422,7 @@ Friend Class AU1x6611
                 ' lower-case entries.
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_D")
                 TraceHelp.FinTrace(Me.GetType.ToString, NameOf(Test), "Html_Response_D")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.READY)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'verify that having not contains the departement
@@ -432,14 +432,14 @@ Friend Class AU1x6611
                 ' either one gives message E.
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_E")
                 TraceHelp.FinTrace(Me.GetType.ToString, NameOf(Test), "Html_Response_E")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.READY)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'verify the operator in the condition
             If myQuery.hasOperatorInCondition(dbSet.SQL) Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_G")
                 TraceHelp.FinTrace(Me.GetType.ToString, NameOf(Test), "Html_Response_G")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.READY)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             SQLCriteria = myQuery.getSQLCondition(dbSet)
@@ -452,7 +452,7 @@ Friend Class AU1x6611
                 ' decides.
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_F")
                 TraceHelp.FinTrace(Me.GetType.ToString, NameOf(Test), "Html_Response_F")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.READY)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'verify the value of the criteria
@@ -476,7 +476,7 @@ Friend Class AU1x6611
                 dateQuery) Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_G")
                 TraceHelp.FinTrace(Me.GetType.ToString, NameOf(Test), "Html_Response_G")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.READY)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             ' The day is always 5. Year and month come from resources and must be integer
             ' strings; otherwise CInt throws and the error surfaces as AU1x6611_Test_Error.
@@ -497,7 +497,7 @@ Friend Class AU1x6611
                     CritereValue.IndexOf("=") = -1)) Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_G")
                 TraceHelp.FinTrace(Me.GetType.ToString, NameOf(Test), "Html_Response_G")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.READY)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'end user code
@@ -517,7 +517,7 @@ Friend Class AU1x6611
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString, NameOf(Test), "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.READY)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -533,12 +533,12 @@ Friend Class AU1x6611
             ' that failure is returned instead. Other non-READY states return at once with
             ' nothing closed.
             state = My.Component.TestComplete.CommonTasks()
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then
-                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.NOT_READY Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     'close all files in the folder WorkingFolder
                     Dim closeFilesState As AssignedUnit.ReadyState
                     closeFilesState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-                    If closeFilesState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then
+                    If closeFilesState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, NameOf(TestComplete))
                         Return closeFilesState
                     End If
@@ -555,7 +555,7 @@ Friend Class AU1x6611
 
             ' A non-READY state here skips RestoreParamUser and the closing steps below.
             state = My.Component.TestComplete.CloseOtherFiles()
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, NameOf(TestComplete))
                 Return state
             End If
@@ -563,7 +563,7 @@ Friend Class AU1x6611
             My.Component.TestComplete.RestoreParamUser(userParameters)
             ' close the file opened in the JalralorFolder
             state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.READY Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, NameOf(TestComplete))
                 Return state
             End If

@@ -85,13 +85,13 @@ Inherits AssignedUnitModel
             Dim myReturn As ReadyState
             myReturn = My.Component.PreInit.initAU(Resources)
 
-            If myReturn.ReadyState <> ReadyState.EnuReadyState.ReadyForAction Then
+            If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Return myReturn
             End If
 
             myReturn = My.Component.PreInit.IsValidApplication()
 
-            If myReturn.ReadyState <> ReadyState.EnuReadyState.ReadyForAction Then
+            If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return myReturn
             End If
@@ -142,7 +142,7 @@ Inherits AssignedUnitModel
 
            myReturn = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
 
-            If myReturn.ReadyState <> ReadyState.EnuReadyState.ReadyForAction Then
+            If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "Init")
                 Return myReturn
             End If
@@ -200,7 +200,7 @@ Inherits AssignedUnitModel
 
             myReturn = My.Component.InitComplete.CommonTasks
 
-            If myReturn.ReadyState <> ReadyState.EnuReadyState.ReadyForAction Then
+            If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "InitComplete")
                 Return myReturn
             End If
@@ -218,7 +218,7 @@ Inherits AssignedUnitModel
          
             myReturn = My.Component.InitComplete.FinalTasks()
 
-            If myReturn.ReadyState <> ReadyState.EnuReadyState.ReadyForAction Then
+            If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "InitComplete")
                 Return myReturn
             End If
@@ -251,7 +251,7 @@ Inherits AssignedUnitModel
       Try
          
          myReturn = My.Component.PreTest.CommonTasks()
-         If myReturn.ReadyState <> ReadyState.EnuReadyState.ReadyForAction Then
+         If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
             TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
             Return myReturn
          End If
@@ -259,49 +259,49 @@ Inherits AssignedUnitModel
          My.Component.ApplicationManager.Activate()
          
          myReturn = My.Component.PreTest.IsDatabaseOpened(Me.Paths.Item("File_DestinationName_1"), Me.Paths)
-         If myReturn.ReadyState <> ReadyState.EnuReadyState.ReadyForAction Then
+         If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
             TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
             Return myReturn
          End If
          
          myReturn = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-         If myReturn.ReadyState <> ReadyState.EnuReadyState.ReadyForAction Then
+         If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
             TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
             Return myReturn
          End If
          
          myReturn = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("var_queryCompteDept_Name"), Microsoft.Office.Interop.Access.AcObjectType.acQuery)
-         If myReturn.ReadyState <> ReadyState.EnuReadyState.ReadyForAction Then
+         If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
             TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
             Return myReturn
          End If
 
          myReturn = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("var_queryCompteDept_Name"), Microsoft.Office.Interop.Access.AcObjectType.acQuery)
-         If myReturn.ReadyState <> ReadyState.EnuReadyState.ReadyForAction Then
+         If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
             TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
             Return myReturn
          End If
 
          myReturn = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("var_queryCompteDept_Name"), Microsoft.Office.Interop.Access.AcObjectType.acQuery)
-         If myReturn.ReadyState <> ReadyState.EnuReadyState.ReadyForAction Then
+         If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
             TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
             Return myReturn
          End If
          
          myReturn = My.Component.PreTest.IsInEditMode(False)
-         If myReturn.ReadyState <> ReadyState.EnuReadyState.ReadyForAction Then
+         If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
             TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
             Return myReturn
          End If
                  
          myReturn = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-         If myReturn.ReadyState <> ReadyState.EnuReadyState.ReadyForAction Then
+         If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
             TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
             Return myReturn
          End If
          
          myReturn = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("var_queryCompteDept_Name"), Microsoft.Office.Interop.Access.AcObjectType.acQuery)
-         If myReturn.ReadyState <> ReadyState.EnuReadyState.ReadyForAction Then
+         If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
             TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
             Return myReturn
          End If
@@ -309,21 +309,21 @@ Inherits AssignedUnitModel
             ' The query must still be a select query. A DAO totals query with GROUP BY keeps this
             ' type.
             myReturn = My.Component.PreTest.TypeQueryOK(My.Component.Resources.AuResources.GetStringValue("var_queryCompteDept_Name"), QueryDefTypeEnum.dbQSelect)
-            If myReturn.ReadyState <> ReadyState.EnuReadyState.ReadyForAction Then
+            If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return myReturn
             End If
 
          myReturn = My.Component.PreTest.SourceQueryOK(My.Component.Resources.AuResources.GetStringValue("var_queryCompteDept_Name"), My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"))
                   
-         If myReturn.ReadyState <> ReadyState.EnuReadyState.ReadyForAction Then
+         If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
             TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
             Return myReturn
          End If
                   
          myReturn = My.Component.PreTest.hasQueryField(My.Component.Resources.AuResources.GetStringValue("var_queryCompteDept_Name"), My.Component.Resources.AuResources.GetStringValue("var_fieldCount_Name"))
             
-         If myReturn.ReadyState <> ReadyState.EnuReadyState.ReadyForAction Then
+         If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
             TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
             Return myReturn
          End If
@@ -331,13 +331,13 @@ Inherits AssignedUnitModel
          ' Compares the table against the field snapshot taken in InitComplete, so the learner
          ' must not change the table's fields.
          myReturn = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), initFieldTable)
-         If myReturn.ReadyState <> ReadyState.EnuReadyState.ReadyForAction Then
+         If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
             TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
             Return myReturn
          End If
 
             myReturn = My.Component.PreTest.FinalTasks()
-            If myReturn.ReadyState <> ReadyState.EnuReadyState.ReadyForAction Then
+            If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return myReturn
             End If
@@ -392,7 +392,7 @@ Inherits AssignedUnitModel
             ' required.
             testResult.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
             TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_A")
-            Return New ReadyState(ReadyState.EnuReadyState.ReadyForAction)
+            Return New ReadyState(ReadyState.EnuReadyState.Ok)
          End If
          
          'Vérification de la date
@@ -402,7 +402,7 @@ Inherits AssignedUnitModel
          If Not queryTool.formatSQLString(sTextSQLDept, False, False).ToLower.Contains(My.Component.Resources.AuResources.GetStringValue("var_fieldDate_Name").ToLower) And Not queryTool.formatSQLString(sTextSQLDept, False, False).ToLower.Contains(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name").ToLower & "." & My.Component.Resources.AuResources.GetStringValue("var_fieldDate_Name").ToLower) Then
             testResult.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
             TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_A")
-            Return New ReadyState(ReadyState.EnuReadyState.ReadyForAction)
+            Return New ReadyState(ReadyState.EnuReadyState.Ok)
          End If
 
          ' The client table prefix and the WHERE keyword are removed so the condition reduces to
@@ -415,7 +415,7 @@ Inherits AssignedUnitModel
          If DateTime.TryParse(sCondition.Replace("=", "").Replace("<", "").Replace(">", "").Replace(My.Component.Resources.AuResources.GetStringValue("var_fieldDate_Name").ToLower, ""), New MyCultureInfo(1033), DateTimeStyles.None, dateTest) = False Then
             testResult.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
             TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_A")
-            Return New ReadyState(ReadyState.EnuReadyState.ReadyForAction)
+            Return New ReadyState(ReadyState.EnuReadyState.Ok)
          End If
 
          ' The reference date is always day 5 of the year and month read from resources. CInt
@@ -433,7 +433,7 @@ Inherits AssignedUnitModel
          If Not (DateTime.Compare(dateRef, dateTest) = 0 And sCondition.IndexOf(My.Component.Resources.AuResources.GetStringValue("var_fieldDate_Name").ToLower & ">=") <> -1 Or DateTime.Compare(dateBefore, dateTest) = 0 And sCondition.IndexOf(My.Component.Resources.AuResources.GetStringValue("var_fieldDate_Name").ToLower & ">") <> -1 And sCondition.IndexOf("=") = -1) Then
             testResult.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
             TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_A")
-            Return New ReadyState(ReadyState.EnuReadyState.ReadyForAction)
+            Return New ReadyState(ReadyState.EnuReadyState.Ok)
          End If
 
          'Vérification du regroupement
@@ -442,14 +442,14 @@ Inherits AssignedUnitModel
             ' per-department count.
             testResult.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
             TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_A")
-            Return New ReadyState(ReadyState.EnuReadyState.ReadyForAction)
+            Return New ReadyState(ReadyState.EnuReadyState.Ok)
          End If
 
          ' That single group must be the department field, bare or prefixed by the client table.
          If Not queryTool.getGroups(query).Contains(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name").ToLower & "." & My.Component.Resources.AuResources.GetStringValue("var_fieldDepartement_Name").ToLower) And Not queryTool.getGroups(query).Contains(My.Component.Resources.AuResources.GetStringValue("var_fieldDepartement_Name").ToLower) Then
             testResult.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
             TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_A")
-            Return New ReadyState(ReadyState.EnuReadyState.ReadyForAction)
+            Return New ReadyState(ReadyState.EnuReadyState.Ok)
          End If
 
          'Vérification du paramètre
@@ -458,7 +458,7 @@ Inherits AssignedUnitModel
             ' gives no HAVING clause and is answered with Html_Response_C.
             testResult.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
             TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_C")
-            Return New ReadyState(ReadyState.EnuReadyState.ReadyForAction)
+            Return New ReadyState(ReadyState.EnuReadyState.Ok)
          End If
 
          ' The department must be compared with a bracketed name, which Access treats as a
@@ -467,7 +467,7 @@ Inherits AssignedUnitModel
          If Not queryTool.getHavings(query, True).Contains(My.Component.Resources.AuResources.GetStringValue("var_fieldDepartement_Name").ToLower & "=[") And Not queryTool.getHavings(query, True).Contains(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name").ToLower & "." & My.Component.Resources.AuResources.GetStringValue("var_fieldDepartement_Name").ToLower & "=[") Then
             testResult.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
             TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_C")
-            Return New ReadyState(ReadyState.EnuReadyState.ReadyForAction)
+            Return New ReadyState(ReadyState.EnuReadyState.Ok)
          End If
 
          'Vérification de l'affichage en mode feuille de données
@@ -476,7 +476,7 @@ Inherits AssignedUnitModel
             ' Html_Response_B.
             testResult.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
             TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_B")
-            Return New ReadyState(ReadyState.EnuReadyState.ReadyForAction)
+            Return New ReadyState(ReadyState.EnuReadyState.Ok)
          End If
 
          ' The active datasheet is taken to be the query's, since PreTest already required the
@@ -488,7 +488,7 @@ Inherits AssignedUnitModel
          If datasheet.Controls.Count = 0 Or datasheet.Controls.Count > 2 Then
             testResult.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
             TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_C")
-            Return New ReadyState(ReadyState.EnuReadyState.ReadyForAction)
+            Return New ReadyState(ReadyState.EnuReadyState.Ok)
          End If
 
          ' With one column, it must be the count field, and its value in the current record must
@@ -497,7 +497,7 @@ Inherits AssignedUnitModel
             If Not TypeOf datasheet.Controls(0) Is AccessInterop.TextBox OrElse CType(datasheet.Controls(0), AccessInterop.TextBox).Name.ToLower <> My.Component.Resources.AuResources.GetStringValue("var_fieldCount_Name").ToLower Then
                testResult.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
                TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_C")
-               Return New ReadyState(ReadyState.EnuReadyState.ReadyForAction)
+               Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' Value comes from the current record. ToString on a Null value throws, and the
@@ -505,7 +505,7 @@ Inherits AssignedUnitModel
             If CType(datasheet.Controls(0), AccessInterop.TextBox).Value.ToString.ToLower <> My.Component.Resources.AuResources.GetStringValue("var_countDept").ToLower Then
                testResult.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
                TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_C")
-               Return New ReadyState(ReadyState.EnuReadyState.ReadyForAction)
+               Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
          End If
 
@@ -515,14 +515,14 @@ Inherits AssignedUnitModel
             If Not TypeOf datasheet.Controls(0) Is AccessInterop.TextBox And Not TypeOf datasheet.Controls(0) Is AccessInterop.SubForm Or Not TypeOf datasheet.Controls(1) Is AccessInterop.TextBox And Not TypeOf datasheet.Controls(1) Is AccessInterop.SubForm Then
                testResult.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
                TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_C")
-               Return New ReadyState(ReadyState.EnuReadyState.ReadyForAction)
+               Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' Two subforms leave no count column.
             If TypeOf datasheet.Controls(0) Is AccessInterop.SubForm And TypeOf datasheet.Controls(1) Is AccessInterop.SubForm Then
                testResult.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
                TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_C")
-               Return New ReadyState(ReadyState.EnuReadyState.ReadyForAction)
+               Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             If TypeOf datasheet.Controls(0) Is AccessInterop.TextBox And TypeOf datasheet.Controls(1) Is AccessInterop.TextBox Then
@@ -531,7 +531,7 @@ Inherits AssignedUnitModel
                If Not (CType(datasheet.Controls(0), AccessInterop.TextBox).Name.ToLower = My.Component.Resources.AuResources.GetStringValue("var_fieldCount_Name").ToLower And CType(datasheet.Controls(1), AccessInterop.TextBox).Name.ToLower = My.Component.Resources.AuResources.GetStringValue("var_fieldDepartement_Name").ToLower Or CType(datasheet.Controls(0), AccessInterop.TextBox).Name.ToLower = My.Component.Resources.AuResources.GetStringValue("var_fieldDepartement_Name").ToLower And CType(datasheet.Controls(1), AccessInterop.TextBox).Name.ToLower = My.Component.Resources.AuResources.GetStringValue("var_fieldCount_Name").ToLower) Then
                   testResult.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
                   TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_C")
-                  Return New ReadyState(ReadyState.EnuReadyState.ReadyForAction)
+                  Return New ReadyState(ReadyState.EnuReadyState.Ok)
                End If
 
                ' Reading the values is guarded, so a failure here is scored as Html_Response_C
@@ -542,7 +542,7 @@ Inherits AssignedUnitModel
                Catch exValue As Exception
                   testResult.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
                   TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_C")
-                  Return New ReadyState(ReadyState.EnuReadyState.ReadyForAction)
+                  Return New ReadyState(ReadyState.EnuReadyState.Ok)
                End Try
 
                ' The column holding the count field decides which value is the count. The other
@@ -551,13 +551,13 @@ Inherits AssignedUnitModel
                   If sValue0 <> My.Component.Resources.AuResources.GetStringValue("var_countDept") Or sValue1 <> My.Component.Resources.AuResources.GetStringValue("var_deptName").ToLower Then
                      testResult.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
                      TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_C")
-                     Return New ReadyState(ReadyState.EnuReadyState.ReadyForAction)
+                     Return New ReadyState(ReadyState.EnuReadyState.Ok)
                   End If
                Else
                   If sValue1 <> My.Component.Resources.AuResources.GetStringValue("var_countDept") Or sValue0 <> My.Component.Resources.AuResources.GetStringValue("var_deptName").ToLower Then
                      testResult.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
                      TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_C")
-                     Return New ReadyState(ReadyState.EnuReadyState.ReadyForAction)
+                     Return New ReadyState(ReadyState.EnuReadyState.Ok)
                   End If
                End If
             End If
@@ -566,13 +566,13 @@ Inherits AssignedUnitModel
                If CType(datasheet.Controls(0), AccessInterop.TextBox).Name.ToLower <> My.Component.Resources.AuResources.GetStringValue("var_fieldCount_Name").ToLower Then
                   testResult.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
                   TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_C")
-                  Return New ReadyState(ReadyState.EnuReadyState.ReadyForAction)
+                  Return New ReadyState(ReadyState.EnuReadyState.Ok)
                End If
 
                If sValue0 <> My.Component.Resources.AuResources.GetStringValue("var_countDept").ToLower Then
                   testResult.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
                   TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_C")
-                  Return New ReadyState(ReadyState.EnuReadyState.ReadyForAction)
+                  Return New ReadyState(ReadyState.EnuReadyState.Ok)
                End If
             End If
 
@@ -580,13 +580,13 @@ Inherits AssignedUnitModel
                If CType(datasheet.Controls(1), AccessInterop.TextBox).Name.ToLower <> My.Component.Resources.AuResources.GetStringValue("var_fieldCount_Name").ToLower Then
                   testResult.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
                   TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_C")
-                  Return New ReadyState(ReadyState.EnuReadyState.ReadyForAction)
+                  Return New ReadyState(ReadyState.EnuReadyState.Ok)
                End If
 
                If sValue1 <> My.Component.Resources.AuResources.GetStringValue("var_countDept").ToLower Then
                   testResult.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
                   TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_C")
-                  Return New ReadyState(ReadyState.EnuReadyState.ReadyForAction)
+                  Return New ReadyState(ReadyState.EnuReadyState.Ok)
                End If
             End If
          End If
@@ -609,7 +609,7 @@ Inherits AssignedUnitModel
 
       TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Ok")
       'le code est bon
-      Return New ReadyState(ReadyState.EnuReadyState.ReadyForAction)
+      Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
    End Function
    
@@ -626,12 +626,12 @@ Inherits AssignedUnitModel
          
          'Common part
          myReturn = My.Component.TestComplete.CommonTasks()
-         If myReturn.ReadyState <> ReadyState.EnuReadyState.ReadyForAction Then
+         If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
             ' When the common tasks ask for correction, files in the working folder are still
             ' closed, but the common result is returned either way.
-            If myReturn.ReadyState = ReadyState.EnuReadyState.ReadyForCorrection Then
+            If myReturn.ReadyState = ReadyState.EnuReadyState.Ko Then
                myReturn = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
-               If myReturn.ReadyState <> ReadyState.EnuReadyState.ReadyForAction Then
+               If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
                   TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                   Return myReturn
                End If
@@ -647,7 +647,7 @@ Inherits AssignedUnitModel
          My.Component.TestComplete.CloseWorkingFile(Me.Paths.Item("File_DestinationName_1"), Me.Paths)
          
          myReturn = My.Component.TestComplete.CloseOtherFiles()
-         If myReturn.ReadyState <> ReadyState.EnuReadyState.ReadyForAction Then
+         If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
             TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
             Return myReturn
          End If
@@ -655,7 +655,7 @@ Inherits AssignedUnitModel
          My.Component.TestComplete.RestoreParamUser(userParams)
          
          myReturn = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
-         If myReturn.ReadyState <> ReadyState.EnuReadyState.ReadyForAction Then
+         If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
             TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
             Return myReturn
          End If

@@ -65,10 +65,10 @@ Friend Class AU1x6613
             Dim auState As FrameWork.AssignedUnit.ReadyState
 
             auState = My.Component.PreInit.initAU(Me.Resources)
-            If auState.ReadyState <> FrameWork.AssignedUnit.ReadyState.EnuReadyState.readyOk Then Return auState
+            If auState.ReadyState <> FrameWork.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return auState
 
             auState = My.Component.PreInit.IsValidApplication
-            If auState.ReadyState <> FrameWork.AssignedUnit.ReadyState.EnuReadyState.readyOk Then
+            If auState.ReadyState <> FrameWork.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return auState
             End If
@@ -113,7 +113,7 @@ Friend Class AU1x6613
         Dim infosFiles As FrameWork.Component.FolderInfos
         Try
             Dim auState = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
-            If auState.ReadyState <> FrameWork.AssignedUnit.ReadyState.EnuReadyState.readyOk Then
+            If auState.ReadyState <> FrameWork.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return auState
             End If
@@ -167,7 +167,7 @@ Friend Class AU1x6613
             Dim auState As FrameWork.AssignedUnit.ReadyState
 
             auState = My.Component.InitComplete.CommonTasks()
-            If auState.ReadyState <> FrameWork.AssignedUnit.ReadyState.EnuReadyState.readyOk Then
+            If auState.ReadyState <> FrameWork.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return auState
             End If
@@ -182,7 +182,7 @@ Friend Class AU1x6613
             initFieldCommandesTable = commonTool.getFields(CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_tableCommandes_Name"), Tools.Common.paramField.name, True)
 
             auState = My.Component.InitComplete.FinalTasks()
-            If auState.ReadyState <> FrameWork.AssignedUnit.ReadyState.EnuReadyState.readyOk Then
+            If auState.ReadyState <> FrameWork.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return auState
             End If
@@ -214,7 +214,7 @@ Friend Class AU1x6613
             Dim auState As FrameWork.AssignedUnit.ReadyState
 
             auState = My.Component.PreTest.CommonTasks()
-            If auState.ReadyState <> FrameWork.AssignedUnit.ReadyState.EnuReadyState.readyOk Then
+            If auState.ReadyState <> FrameWork.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return auState
             End If
@@ -227,37 +227,37 @@ Friend Class AU1x6613
             ' nothing is being edited, both tables are in a valid mode, and neither table's fields
             ' differ from the InitComplete snapshot.
             auState = My.Component.PreTest.IsDatabaseOpened(Me.Paths("File_DestinationName_1"), Me.Paths)
-            If auState.ReadyState <> FrameWork.AssignedUnit.ReadyState.EnuReadyState.readyOk Then
+            If auState.ReadyState <> FrameWork.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return auState
             End If
 
             auState = My.Component.PreTest.isObjectExist(CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_tableClients_Name"))
-            If auState.ReadyState <> FrameWork.AssignedUnit.ReadyState.EnuReadyState.readyOk Then
+            If auState.ReadyState <> FrameWork.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return auState
             End If
 
             auState = My.Component.PreTest.isObjectExist(CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_tableCommandes_Name"))
-            If auState.ReadyState <> FrameWork.AssignedUnit.ReadyState.EnuReadyState.readyOk Then
+            If auState.ReadyState <> FrameWork.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return auState
             End If
 
             auState = My.Component.PreTest.IsInEditMode(False)
-            If auState.ReadyState <> FrameWork.AssignedUnit.ReadyState.EnuReadyState.readyOk Then
+            If auState.ReadyState <> FrameWork.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return auState
             End If
 
             auState = My.Component.PreTest.IsValidMode(CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_tableClients_Name"))
-            If auState.ReadyState <> FrameWork.AssignedUnit.ReadyState.EnuReadyState.readyOk Then
+            If auState.ReadyState <> FrameWork.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return auState
             End If
 
             auState = My.Component.PreTest.IsValidMode(CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_tableCommandes_Name"))
-            If auState.ReadyState <> FrameWork.AssignedUnit.ReadyState.EnuReadyState.readyOk Then
+            If auState.ReadyState <> FrameWork.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return auState
             End If
@@ -265,19 +265,19 @@ Friend Class AU1x6613
             ' A learner who renamed, added or removed a field in either table is stopped here
             ' before grading.
             auState = My.Component.PreTest.FieldTableOK(CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_tableClients_Name"), initFieldClientsTable)
-            If auState.ReadyState <> FrameWork.AssignedUnit.ReadyState.EnuReadyState.readyOk Then
+            If auState.ReadyState <> FrameWork.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return auState
             End If
 
             auState = My.Component.PreTest.FieldTableOK(CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_tableCommandes_Name"), initFieldCommandesTable)
-            If auState.ReadyState <> FrameWork.AssignedUnit.ReadyState.EnuReadyState.readyOk Then
+            If auState.ReadyState <> FrameWork.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return auState
             End If
 
             auState = My.Component.PreTest.FinalTasks()
-            If auState.ReadyState <> FrameWork.AssignedUnit.ReadyState.EnuReadyState.readyOk Then
+            If auState.ReadyState <> FrameWork.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return auState
             End If
@@ -329,7 +329,7 @@ Friend Class AU1x6613
             If listeQuery.Count = 0 Then
                 result.Message = CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_A")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return New FrameWork.AssignedUnit.ReadyState(FrameWork.AssignedUnit.ReadyState.EnuReadyState.readyOk)
+                Return New FrameWork.AssignedUnit.ReadyState(FrameWork.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             Dim isOK As Boolean = False
@@ -361,7 +361,7 @@ Friend Class AU1x6613
             If isOK = False Then
                 result.Message = CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New FrameWork.AssignedUnit.ReadyState(FrameWork.AssignedUnit.ReadyState.EnuReadyState.readyOk)
+                Return New FrameWork.AssignedUnit.ReadyState(FrameWork.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' The full score of 100 is given only here. Every failing path leaves Score as the new
@@ -382,7 +382,7 @@ Friend Class AU1x6613
             Throw wae
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New FrameWork.AssignedUnit.ReadyState(FrameWork.AssignedUnit.ReadyState.EnuReadyState.readyOk)
+        Return New FrameWork.AssignedUnit.ReadyState(FrameWork.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -394,13 +394,13 @@ Friend Class AU1x6613
         Try
 
             Dim auState = My.Component.TestComplete.CommonTasks()
-            If auState.ReadyState <> FrameWork.AssignedUnit.ReadyState.EnuReadyState.readyOk Then
+            If auState.ReadyState <> FrameWork.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' A warning from CommonTasks still closes the files in the working folder before
                 ' returning. If that close fails, its state is returned instead of the warning.
                 ' Any other non-OK state returns immediately with nothing closed.
-                If auState.ReadyState = FrameWork.AssignedUnit.ReadyState.EnuReadyState.readyWarning Then
+                If auState.ReadyState = FrameWork.AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     auState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
-                    If auState.ReadyState <> FrameWork.AssignedUnit.ReadyState.EnuReadyState.readyOk Then
+                    If auState.ReadyState <> FrameWork.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return auState
                     End If
@@ -416,7 +416,7 @@ Friend Class AU1x6613
             My.Component.TestComplete.CloseWorkingFile(Me.Paths("File_DestinationName_1"), Me.Paths)
 
             auState = My.Component.TestComplete.CloseOtherFiles()
-            If auState.ReadyState <> FrameWork.AssignedUnit.ReadyState.EnuReadyState.readyOk Then
+            If auState.ReadyState <> FrameWork.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return auState
             End If
@@ -426,7 +426,7 @@ Friend Class AU1x6613
             My.Component.TestComplete.RestoreParamUser(userParams)
 
             auState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
-            If auState.ReadyState <> FrameWork.AssignedUnit.ReadyState.EnuReadyState.readyOk Then
+            If auState.ReadyState <> FrameWork.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return auState
             End If

@@ -71,12 +71,12 @@ Friend Class AU1x6614
             Dim res As Base.AssignedUnit.ReadyState
 
             res = My.Component.PreInit.initAU(Me.Resources)
-            If res.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK Then
+            If res.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return res
             End If
 
             res = My.Component.PreInit.IsValidApplication()
-            If res.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK Then
+            If res.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return res
             End If
@@ -114,7 +114,7 @@ Friend Class AU1x6614
             TraceHelp.DebutTrace(Me.GetType.ToString, "Init")
             Dim res As Base.AssignedUnit.ReadyState
             res = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
-            If res.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK Then
+            If res.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return res
             End If
@@ -158,7 +158,7 @@ Friend Class AU1x6614
         Try
             Dim res As Base.AssignedUnit.ReadyState
             res = My.Component.InitComplete.CommonTasks()
-            If res.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK Then
+            If res.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return res
             End If
@@ -170,7 +170,7 @@ Friend Class AU1x6614
             initFieldClientsTable = commonTools.getFields(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), Tools.Common.paramField.name, True)
 
             res = My.Component.InitComplete.FinalTasks()
-            If res.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK Then
+            If res.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return res
             End If
@@ -197,7 +197,7 @@ Friend Class AU1x6614
             TraceHelp.DebutTrace(Me.GetType.ToString, "PreTest")
             Dim res As Base.AssignedUnit.ReadyState
             res = My.Component.PreTest.CommonTasks()
-            If res.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK Then
+            If res.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return res
             End If
@@ -205,38 +205,38 @@ Friend Class AU1x6614
 
             ' Each check returns at the first non-OK state, so later checks are skipped once
             ' one fails.
-            res = My.Component.PreTest.IsDatabaseOpened(Paths.Item("File_DestinationName_1"), pioPaths)
-            If res.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK Then
+            res = My.Component.PreTest.IsDatabaseOpened(Paths.Item("File_DestinationName_1"), Paths)
+            If res.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return res
             End If
 
             res = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If res.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK Then
+            If res.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return res
             End If
 
             res = My.Component.PreTest.IsInEditMode(False)
-            If res.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK Then
+            If res.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return res
             End If
 
             res = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If res.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK Then
+            If res.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return res
             End If
 
             res = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), initFieldClientsTable)
-            If res.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK Then
+            If res.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return res
             End If
 
             res = My.Component.PreTest.FinalTasks()
-            If res.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK Then
+            If res.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return res
             End If
@@ -280,7 +280,7 @@ Friend Class AU1x6614
             If (listHaving.Count = 0) Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             For Each qu As Microsoft.Office.Interop.Access.Dao.QueryDef In listHaving
@@ -296,7 +296,7 @@ Friend Class AU1x6614
             If (listGroup.Count = 0) Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             Dim sqlcdtion As String
@@ -321,7 +321,7 @@ Friend Class AU1x6614
             If (listCondition.Count = 0) Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             Dim flagOk As Boolean = False
@@ -361,7 +361,7 @@ Friend Class AU1x6614
             If (flagOk = False) Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' The only path that sets a score. It needs at least one query to pass all four
@@ -381,7 +381,7 @@ Friend Class AU1x6614
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK)
+        Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -395,11 +395,11 @@ Friend Class AU1x6614
             ' succeeds, res becomes OK and cleanup continues. Other non-OK states fall through
             ' to the check below and return before anything is restored.
             Select Case res.ReadyState
-                Case Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK
+                Case Base.AssignedUnit.ReadyState.EnuReadyState.Ok
                     'nothing to do
-                Case Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateCancel
+                Case Base.AssignedUnit.ReadyState.EnuReadyState.Ko
                     res = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-                    If res.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK Then
+                    If res.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return res
                     End If
@@ -407,7 +407,7 @@ Friend Class AU1x6614
                     'nothing to do
             End Select
 
-            If res.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK Then
+            If res.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return res
             End If
@@ -416,11 +416,11 @@ Friend Class AU1x6614
             ' after the working and other files are closed.
             My.Component.TestComplete.RestoreParamDatabase(userParameters)
 
-            My.Component.TestComplete.CloseWorkingFile(Paths.Item("File_DestinationName_1"), pioPaths)
+            My.Component.TestComplete.CloseWorkingFile(Paths.Item("File_DestinationName_1"), Paths)
             ' A non-OK result here stops before user parameters are restored and the working
             ' folder is closed.
             res = My.Component.TestComplete.CloseOtherFiles()
-            If res.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK Then
+            If res.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return res
             End If
@@ -428,14 +428,14 @@ Friend Class AU1x6614
             My.Component.TestComplete.RestoreParamUser(userParameters)
 
             res = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-            If res.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK Then
+            If res.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return res
             End If
 
-            ' Receives the working folder through pioPaths directly, the same object the Paths
-            ' property wraps.
-            My.Component.TestComplete.finalTasks(pioPaths.WorkingFolder)
+            ' Receives the working folder through the Paths
+            ' property, which wraps pioPaths.
+            My.Component.TestComplete.finalTasks(Paths.WorkingFolder)
 
         Catch ex As Common.Exceptions.WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

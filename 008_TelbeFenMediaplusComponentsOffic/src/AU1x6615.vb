@@ -68,14 +68,14 @@ Class AU1x6615
 
         Try
             'tasks needed at begining of each logical task
-            Dim lars As Base.AssignedUnit.ReadyState = TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component.PreInit.initAU(Me.Resources)
-            If lars.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.INIT_OK Then
+            Dim lars As Base.AssignedUnit.ReadyState = TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.PreInit.initAU(Me.Resources)
+            If lars.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return lars
             End If
 
             'is this application valid for this action
-            lars = TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component.PreInit.IsValidApplication
-            If lars.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.INIT_OK Then
+            lars = TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.PreInit.IsValidApplication
+            If lars.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return lars
             End If
@@ -84,13 +84,13 @@ Class AU1x6615
             common.emptyTheFolder(Paths.WorkingFolder)
 
             'save user parameters
-            TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component.PreInit.SaveRegistryValues(userParameters)
+            TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.PreInit.SaveRegistryValues(userParameters)
 
-            TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component.PreInit.CommonTasks()
+            TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.PreInit.CommonTasks()
 
-            TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component.PreInit.SaveParamUser(userParameters)
+            TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.PreInit.SaveParamUser(userParameters)
 
-            TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component.PreInit.FinalTasks(userParameters)
+            TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.PreInit.FinalTasks(userParameters)
 
 
         Catch appex As WindowsApplicationException
@@ -126,8 +126,8 @@ Class AU1x6615
 
         Try
             'tasks needed at begining of each logical task
-            Dim lars As Base.AssignedUnit.ReadyState = TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component.Init.CommonTasks(TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component.Resources.AuResources)
-            If lars.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.INIT_OK Then
+            Dim lars As Base.AssignedUnit.ReadyState = TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.Init.CommonTasks(TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.Resources.AuResources)
+            If lars.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return lars
             End If
@@ -136,15 +136,15 @@ Class AU1x6615
             lcls_FolderInfos = New FolderInfos
             lcls_FolderInfos.SourceFolder = Paths.SourceFilePath
             lcls_FolderInfos.DestinationFolder = Paths.WorkingFolder
-            lcls_FileInfos = New FileInfos(TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component.Resources.AuResources.GetStringValue("File_SourceName_1"), TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component.Resources.AuResources.GetStringValue("File_DestinationName_1"))
+            lcls_FileInfos = New FileInfos(TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("File_SourceName_1"), TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("File_DestinationName_1"))
             lcls_FolderInfos.FileInfosList.Add(lcls_FileInfos)
             TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileSystem.FileCopy(lcls_FolderInfos, False)
 
             'open the working database
-            TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component.ApplicationManager.Application.OpenCurrentDatabase(Paths("File_DestinationName_1"), False, "")
+            TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.ApplicationManager.Application.OpenCurrentDatabase(Paths("File_DestinationName_1"), False, "")
 
             'final task for this logical action
-            TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component.Init.FinalTasks()
+            TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.Init.FinalTasks()
 
         Catch appex As WindowsApplicationException
 
@@ -182,19 +182,19 @@ Class AU1x6615
         Try
 
             'tasks needed at begining of each logical task
-            Dim lars As Base.AssignedUnit.ReadyState = TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component.InitComplete.CommonTasks()
-            If lars.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.INIT_OK Then
+            Dim lars As Base.AssignedUnit.ReadyState = TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.InitComplete.CommonTasks()
+            If lars.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return lars
             End If
 
             'open the query to be able to analyse it
-            TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component.ApplicationManager.Application.DoCmd.SelectObject(AcObjectType.acQuery, TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component.Resources.AuResources.GetStringValue("var_querySupClients_Name"), True)
-            TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component.ApplicationManager.Application.DoCmd.OpenQuery(TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component.Resources.AuResources.GetStringValue("var_querySupClients_Name"), AcView.acViewDesign, AcOpenDataMode.acEdit)
+            TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.ApplicationManager.Application.DoCmd.SelectObject(AcObjectType.acQuery, TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("var_querySupClients_Name"), True)
+            TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.ApplicationManager.Application.DoCmd.OpenQuery(TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("var_querySupClients_Name"), AcView.acViewDesign, AcOpenDataMode.acEdit)
 
             'final task for this logical action
-            lars = TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component.InitComplete.FinalTasks()
-            If lars.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.INIT_OK Then
+            lars = TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.InitComplete.FinalTasks()
+            If lars.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return lars
             End If
@@ -228,71 +228,71 @@ Class AU1x6615
 
         Try
             'Tasks needed at the begining of the new read only action.
-            Dim lars As Base.AssignedUnit.ReadyState = TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component.PreTest.CommonTasks
-            If lars.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.INIT_OK Then
+            Dim lars As Base.AssignedUnit.ReadyState = TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.PreTest.CommonTasks
+            If lars.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return lars
             End If
 
             ' Brings the Access application forward before the checks of what is open and active
             ' in it.
-            TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component.ApplicationManager.Activate()
+            TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.ApplicationManager.Activate()
 
-            lars = TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component.PreTest.IsDatabaseOpened(Paths("File_DestinationName_1"), Paths)
-            If lars.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.INIT_OK Then
+            lars = TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.PreTest.IsDatabaseOpened(Paths("File_DestinationName_1"), Paths)
+            If lars.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return lars
             End If
 
             'to be sure that the query is present if we have made the initcomplete and that the sql view is open
-            lars = TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component.PreTest.isObjectExist(TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component.Resources.AuResources.GetStringValue("var_querySupClients_Name"), AcObjectType.acQuery)
-            If lars.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.INIT_OK Then
+            lars = TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.PreTest.isObjectExist(TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("var_querySupClients_Name"), AcObjectType.acQuery)
+            If lars.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return lars
             End If
 
-            lars = TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component.PreTest.isObjectOpened(TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component.Resources.AuResources.GetStringValue("var_querySupClients_Name"), AcObjectType.acQuery)
-            If lars.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.INIT_OK Then
+            lars = TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.PreTest.isObjectOpened(TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("var_querySupClients_Name"), AcObjectType.acQuery)
+            If lars.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return lars
             End If
 
-            lars = TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component.PreTest.isObjectActivated(TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component.Resources.AuResources.GetStringValue("var_querySupClients_Name"), AcObjectType.acQuery)
-            If lars.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.INIT_OK Then
+            lars = TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.PreTest.isObjectActivated(TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("var_querySupClients_Name"), AcObjectType.acQuery)
+            If lars.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return lars
             End If
 
-            lars = TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component.PreTest.IsInEditMode(False)
-            If lars.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.INIT_OK Then
+            lars = TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.PreTest.IsInEditMode(False)
+            If lars.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return lars
             End If
 
             ' The Clients table is checked as well as the query, because SourceQueryOK below
             ' checks the query against that table.
-            lars = TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component.PreTest.IsValidMode(TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), AcObjectType.acTable)
-            If lars.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.INIT_OK Then
+            lars = TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.PreTest.IsValidMode(TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), AcObjectType.acTable)
+            If lars.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return lars
             End If
 
-            lars = TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component.PreTest.IsValidMode(TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component.Resources.AuResources.GetStringValue("var_querySupClients_Name"), AcObjectType.acQuery)
-            If lars.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.INIT_OK Then
+            lars = TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.PreTest.IsValidMode(TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("var_querySupClients_Name"), AcObjectType.acQuery)
+            If lars.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return lars
             End If
 
             'is the supclients request ok
-            lars = TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component.PreTest.SourceQueryOK(TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component.Resources.AuResources.GetStringValue("var_querySupClients_Name"), TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"))
-            If lars.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.INIT_OK Then
+            lars = TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.PreTest.SourceQueryOK(TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("var_querySupClients_Name"), TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"))
+            If lars.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return lars
             End If
 
             'Tasks needed at the end of the new read only action.
-            lars = TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component.PreTest.FinalTasks()
-            If lars.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.INIT_OK Then
+            lars = TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.PreTest.FinalTasks()
+            If lars.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return lars
             End If
@@ -331,36 +331,36 @@ Class AU1x6615
         TraceHelp.DebutTrace(Me.GetType.ToString, "Test")
         Try
             'get the selected type of the query
-            Dim l_queryDef As QueryDef = TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component.ApplicationManager.Application.CurrentDb.QueryDefs(TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component.Resources.AuResources.GetStringValue("var_querySupClients_Name"))
+            Dim l_queryDef As QueryDef = TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.ApplicationManager.Application.CurrentDb.QueryDefs(TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("var_querySupClients_Name"))
             ' Builds the learner feedback by replacing every "#1" in Html_Response_A with the
             ' label for the detected type. For example, an update query gets var_update_Type and
             ' an append query gets var_add_Type. The feedback is used only when the type is not
             ' delete.
             Select Case DirectCast(l_queryDef, Dao.QueryDef).Type
                 Case DAO.QueryDefTypeEnum.dbQSelect
-                    feedback = TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component.Resources.AuResources.GetStringValue("Html_Response_A").Replace("#1", TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component.Resources.AuResources.GetStringValue("var_selection_Type")) 'la requete sélectionnée est une requête Sélection
+                    feedback = TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("Html_Response_A").Replace("#1", TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("var_selection_Type")) 'la requete sélectionnée est une requête Sélection
                 Case DAO.QueryDefTypeEnum.dbQCrosstab
-                    feedback = TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component.Resources.AuResources.GetStringValue("Html_Response_A").Replace("#1", TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component.Resources.AuResources.GetStringValue("var_analyse_Type")) 'la requete sélectionnée est une requête Analyse croisée
+                    feedback = TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("Html_Response_A").Replace("#1", TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("var_analyse_Type")) 'la requete sélectionnée est une requête Analyse croisée
                 Case DAO.QueryDefTypeEnum.dbQDelete
                     ' Feedback stays empty for a delete query because the message is taken from
                     ' HtmlWellDone further down.
                     feedback = "" 'la requete sélectionnée est une requête Suppression
                 Case DAO.QueryDefTypeEnum.dbQUpdate
-                    feedback = TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component.Resources.AuResources.GetStringValue("Html_Response_A").Replace("#1", TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component.Resources.AuResources.GetStringValue("var_update_Type")) 'la requete sélectionnée est une requête Mise à jour
+                    feedback = TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("Html_Response_A").Replace("#1", TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("var_update_Type")) 'la requete sélectionnée est une requête Mise à jour
                 Case DAO.QueryDefTypeEnum.dbQAppend
-                    feedback = TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component.Resources.AuResources.GetStringValue("Html_Response_A").Replace("#1", TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component.Resources.AuResources.GetStringValue("var_add_Type")) 'la requete sélectionnée est une requête Ajout
+                    feedback = TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("Html_Response_A").Replace("#1", TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("var_add_Type")) 'la requete sélectionnée est une requête Ajout
                 Case DAO.QueryDefTypeEnum.dbQMakeTable
-                    feedback = TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component.Resources.AuResources.GetStringValue("Html_Response_A").Replace("#1", TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component.Resources.AuResources.GetStringValue("var_create_Type")) 'la requete sélectionnée est une requête Création de table
+                    feedback = TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("Html_Response_A").Replace("#1", TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("var_create_Type")) 'la requete sélectionnée est une requête Création de table
                 Case DAO.QueryDefTypeEnum.dbQDDL
-                    feedback = TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component.Resources.AuResources.GetStringValue("Html_Response_A").Replace("#1", TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component.Resources.AuResources.GetStringValue("var_data_Type")) 'la requete sélectionnée est une requête de definition de données
+                    feedback = TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("Html_Response_A").Replace("#1", TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("var_data_Type")) 'la requete sélectionnée est une requête de definition de données
                 Case DAO.QueryDefTypeEnum.dbQSQLPassThrough
-                    feedback = TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component.Resources.AuResources.GetStringValue("Html_Response_A").Replace("#1", TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component.Resources.AuResources.GetStringValue("var_direct_Type")) 'la requete sélectionnée est une requête SQL direct
+                    feedback = TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("Html_Response_A").Replace("#1", TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("var_direct_Type")) 'la requete sélectionnée est une requête SQL direct
                 Case DAO.QueryDefTypeEnum.dbQSetOperation
-                    feedback = TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component.Resources.AuResources.GetStringValue("Html_Response_A").Replace("#1", TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component.Resources.AuResources.GetStringValue("var_union_Type")) 'la requete sélectionnée est une requête Union
+                    feedback = TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("Html_Response_A").Replace("#1", TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("var_union_Type")) 'la requete sélectionnée est une requête Union
                 Case 240
-                    feedback = TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component.Resources.AuResources.GetStringValue("Html_Response_A").Replace("#1", TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component.Resources.AuResources.GetStringValue("var_action_Type")) 'la requete sélectionnée est une requête de commande d'action
+                    feedback = TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("Html_Response_A").Replace("#1", TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("var_action_Type")) 'la requete sélectionnée est une requête de commande d'action
                 Case Else
-                    feedback = TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component.Resources.AuResources.GetStringValue("Html_Response_A").Replace("#1", TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component.Resources.AuResources.GetStringValue("var_unknown_Type"))
+                    feedback = TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("Html_Response_A").Replace("#1", TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.Resources.AuResources.GetStringValue("var_unknown_Type"))
             End Select
 
             ' The query passes only when its DAO type is dbQDelete. Any other type is still a
@@ -369,12 +369,12 @@ Class AU1x6615
             If DirectCast(l_queryDef, Dao.QueryDef).Type <> QueryDefTypeEnum.dbQDelete Then
                 result.Message = feedback
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.INIT_OK)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             Else
                 ' This is the only place a score is given. Control then falls through to the "Ok"
                 ' trace and the final INIT_OK return, not to MyBase.Test.
                 result.Score = 100
-                result.Message = TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component.Resources.AuResources.HtmlWellDone
+                result.Message = TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.Resources.AuResources.HtmlWellDone
             End If
 
         Catch appex As WindowsApplicationException
@@ -394,7 +394,7 @@ Class AU1x6615
 
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
         ' Test returns its own INIT_OK and does not call MyBase.Test.
-        Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.INIT_OK)
+        Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -405,15 +405,15 @@ Class AU1x6615
         Dim lars As Base.AssignedUnit.ReadyState
         Try
             'tasks needed at begining of each logical task
-            lars = TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component.TestComplete.CommonTasks()
-            If lars.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.INIT_OK Then
+            lars = TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.TestComplete.CommonTasks()
+            If lars.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' After a serious error, the files in the working folder are closed before
                 ' returning. If that cleanup also fails, its state is returned and the original
                 ' serious error state is dropped.
-                If lars.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.SERIOUS_ERROR Then
+                If lars.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim larsJalralor As Base.AssignedUnit.ReadyState
-                    larsJalralor = TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-                    If larsJalralor.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.INIT_OK Then
+                    larsJalralor = TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
+                    If larsJalralor.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return larsJalralor
                     End If
@@ -423,31 +423,31 @@ Class AU1x6615
             End If
 
             ' This runs while the working database is still open, ahead of CloseWorkingFile.
-            TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component.TestComplete.RestoreParamDatabase(userParameters)
+            TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.TestComplete.RestoreParamDatabase(userParameters)
 
 
-            TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component.TestComplete.CloseWorkingFile(Paths("File_DestinationName_1"), Paths)
+            TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.TestComplete.CloseWorkingFile(Paths("File_DestinationName_1"), Paths)
 
             'close all database except the one closed above
-            lars = TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component.TestComplete.CloseOtherFiles()
-            If lars.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.INIT_OK Then
+            lars = TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.TestComplete.CloseOtherFiles()
+            If lars.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return lars
             End If
 
             ' User parameters are restored only after the working and other databases have been
             ' closed.
-            TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component.TestComplete.RestoreParamUser(userParameters)
+            TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.TestComplete.RestoreParamUser(userParameters)
 
             ' The working folder must have no open files before finalTasks runs on it.
-            lars = TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-            If lars.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.INIT_OK Then
+            lars = TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
+            If lars.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return lars
             End If
 
             'final tasks for the testComplete
-            TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component.TestComplete.finalTasks(Paths.WorkingFolder)
+            TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.TestComplete.finalTasks(Paths.WorkingFolder)
 
         Catch appex As WindowsApplicationException
 

@@ -83,11 +83,11 @@ Friend Class AU1x6616
             '===============================================================================================================
             '----- On initialise l'unité affectée
             Dim readyState As AssignedUnit.ReadyState = My.Component.PreInit.initAU(Resources)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then Return readyState
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return readyState
 
             '----- On vérifie que l'application est conforme à nos attentes
             readyState = My.Component.PreInit.IsValidApplication()
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' On appelle la fonction FinTrace avant de sortir de la fonction
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
@@ -164,7 +164,7 @@ Friend Class AU1x6616
             '-----------------------------------------------------------------------------
             'Vérification des resources
             Dim readyState As AssignedUnit.ReadyState = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' On appelle la fonction FinTrace avant de sortir de la fonction
                 TraceHelp.FinTrace(Me.GetType.ToString, "Init")
@@ -235,7 +235,7 @@ Friend Class AU1x6616
             '### Tests d'erreurs dans script
             '=============================================================================================================== 
             Dim readyState As AssignedUnit.ReadyState = My.Component.InitComplete.CommonTasks()
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' On appelle la fonction FinTrace avant de sortir de la fonction
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
@@ -252,7 +252,7 @@ Friend Class AU1x6616
 
             '#####################################################################################
             readyState = My.Component.InitComplete.FinalTasks()
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' On appelle la fonction FinTrace avant de sortir de la fonction
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
@@ -301,7 +301,7 @@ Friend Class AU1x6616
             '=============================================================================================================== 
             '----- Tâches communes
             Dim readyState As AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks()
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' On appelle la fonction FinTrace avant de sortir de la fonction
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
@@ -315,7 +315,7 @@ Friend Class AU1x6616
 
             '----- La base de données App_WorkingFolder\File_DestinationName_1 est ouverte ?
             readyState = My.Component.PreTest.IsDatabaseOpened(Paths.Item("File_DestinationName_1"), Paths)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' On appelle la fonction FinTrace avant de sortir de la fonction
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
@@ -327,7 +327,7 @@ Friend Class AU1x6616
             readyState = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("var_queryClients_Name"), AcObjectType.acQuery)
             ' Test reads the query through QueryDefs.Item, which raises an error when the name
             ' is missing. This check stops the run earlier with a ready state instead.
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' On appelle la fonction FinTrace avant de sortir de la fonction
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
@@ -338,7 +338,7 @@ Friend Class AU1x6616
 
             '----- La requête Clients est ouverte ?
             readyState = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("var_queryClients_Name"), AcObjectType.acQuery)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On appelle la fonction FinTrace avant de sortir de la fonction
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
@@ -347,7 +347,7 @@ Friend Class AU1x6616
 
             '-----Vérifier l'activation de la requête
             readyState = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("var_queryClients_Name"), AcObjectType.acQuery)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' On appelle la fonction FinTrace avant de sortir de la fonction
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
@@ -358,7 +358,7 @@ Friend Class AU1x6616
 
             '----- prendre la main sur le ruban
             readyState = My.Component.PreTest.IsInEditMode(False)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' On appelle la fonction FinTrace avant de sortir de la fonction
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
@@ -370,14 +370,14 @@ Friend Class AU1x6616
             ' The Clients table and the Clients query must both pass IsValidMode before the
             ' source of the query is checked.
             readyState = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), AcObjectType.acTable)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On appelle la fonction FinTrace avant de sortir de la fonction
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
 
             readyState = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("var_queryClients_Name"), AcObjectType.acQuery)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On appelle la fonction FinTrace avant de sortir de la fonction
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
@@ -389,7 +389,7 @@ Friend Class AU1x6616
             readyState = My.Component.PreTest.SourceQueryOK(My.Component.Resources.AuResources.GetStringValue("var_queryClients_Name"), My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"))
             ' The query has to be based on the Clients table, otherwise PreTest returns the
             ' failing state here.
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On appelle la fonction FinTrace avant de sortir de la fonction
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
@@ -397,7 +397,7 @@ Friend Class AU1x6616
 
             '#####################################################################################
             readyState = My.Component.PreTest.FinalTasks()
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' On appelle la fonction FinTrace avant de sortir de la fonction
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
@@ -494,7 +494,7 @@ Friend Class AU1x6616
                 ' Fin de fonction
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
 
-                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Lower-casing here and on the table name below makes both checks
@@ -512,11 +512,11 @@ Friend Class AU1x6616
             If Not mySQLSelect.Contains(" into " & My.Component.Resources.AuResources.GetStringValue("var_tableCreate_Name").ToLower()) Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             ElseIf mySQLSelect.Contains(" in ") Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Only a make-table query into the expected table, with no IN before FROM, reaches
@@ -548,7 +548,7 @@ Friend Class AU1x6616
         ' This is reached only after full marks. Each early return above ends its trace with
         ' the name of the response it sent.
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
         '&&&End of code
 
     End Function
@@ -568,15 +568,15 @@ Friend Class AU1x6616
             '### Tests d'erreurs dans script
             '=============================================================================================================== 
             Dim readyState As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks()
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 'Gestion de cas particulier permettant de renvoyer un ReadyState personnalisé
-                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.NotReady Then
+                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     ' On NotReady the files in the working folder are still closed before
                     ' leaving. If closing fails, its state is returned instead of the original
                     ' one. Other non-Ready states return without closing anything.
                     Dim closeState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-                    If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                    If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                         ' On appelle la fonction FinTrace avant de sortir de la fonction
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
@@ -603,7 +603,7 @@ Friend Class AU1x6616
             '-----------------------------------------------------------------------------
             ' On ferme les autres fichiers
             readyState = My.Component.TestComplete.CloseOtherFiles()
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' On appelle la fonction FinTrace avant de sortir de la fonction
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
@@ -621,7 +621,7 @@ Friend Class AU1x6616
             readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
             ' A failed close stops the phase here, so finalTasks runs only once every file in
             ' the working folder has been closed.
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' On appelle la fonction FinTrace avant de sortir de la fonction
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

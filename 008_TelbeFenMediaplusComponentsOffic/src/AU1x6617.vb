@@ -60,12 +60,12 @@ Friend Class AU1x6617
 
             'Call the component init manager.
             readyState = My.Component.PreInit.initAU(Resources)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return readyState
             End If
             ' Check the application  
             readyState = My.Component.PreInit.IsValidApplication()
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.finTrace(Me.GetType.ToString, "PreInit")
                 Return readyState
             End If
@@ -119,7 +119,7 @@ Friend Class AU1x6617
 
             ' Common tasks for all test components(application)
             readyState = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.finTrace(Me.GetType.ToString, "Init")
                 Return readyState
             End If
@@ -170,7 +170,7 @@ Friend Class AU1x6617
 
             readyState = My.Component.InitComplete.CommonTasks()
 
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.finTrace(Me.GetType.ToString, "InitComplete")
                 Return readyState
             End If
@@ -189,7 +189,7 @@ Friend Class AU1x6617
             ' they were before the trainee edits anything. PreTest compares the table against
             ' that list, so InitComplete has to run before PreTest.
             readyState = My.Component.InitComplete.FinalTasks()
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.finTrace(Me.GetType.ToString, "InitComplete")
                 Return readyState
             End If
@@ -223,7 +223,7 @@ Friend Class AU1x6617
 
             ' Common tasks for all test components(application)
             readyState = My.Component.PreTest.CommonTasks()
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.finTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
@@ -232,7 +232,7 @@ Friend Class AU1x6617
 
             'Check if the working database file is opened
             readyState = My.Component.PreTest.IsDatabaseOpened(Paths("File_DestinationName_1"), Paths)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.finTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
@@ -240,28 +240,28 @@ Friend Class AU1x6617
 
             'Check if the access Query object is present
             readyState = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("var_queryMaj_Name"), AcObjectType.acQuery)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.finTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
 
             'Check if the access query object is open
             readyState = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("var_queryMaj_Name"), AcObjectType.acQuery)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.finTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
 
             'Check if the access query object is activated
             readyState = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("var_queryMaj_Name"), AcObjectType.acQuery)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.finTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
 
             'Check if it is not Editable
             readyState = My.Component.PreTest.IsInEditMode(False)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.finTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
@@ -269,13 +269,13 @@ Friend Class AU1x6617
             'Check if it is object is valid
             ' object table articles
             readyState = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("var_tableArticles_Name"), AcObjectType.acTable)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.finTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
             'object query maj
             readyState = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("var_queryMaj_Name"), AcObjectType.acQuery)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.finTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
@@ -284,14 +284,14 @@ Friend Class AU1x6617
             readyState = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("var_tableArticles_Name"), initFieldArticlesTable)
             ' The reference list comes from InitComplete. If the set of fields in the articles
             ' table has changed, PreTest returns this state and the test does not go on.
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.finTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
 
             'Final tasks
             readyState = My.Component.PreTest.FinalTasks()
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.finTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
@@ -338,7 +338,7 @@ Friend Class AU1x6617
                 ' that contains the right formula still gets Response C.
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
                 TraceHelp.finTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return (New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready))
+                Return (New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok))
             End If
 
             'Query String
@@ -357,7 +357,7 @@ Friend Class AU1x6617
                 ' gets Response A rather than B.
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
                 TraceHelp.finTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return (New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready))
+                Return (New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok))
             End If
 
             'Check if the modificator is correct 
@@ -369,7 +369,7 @@ Friend Class AU1x6617
                 ' Response B.
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 TraceHelp.finTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return (New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready))
+                Return (New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok))
             End If
 
             ' This is the only place a score is set. Every early return leaves the fresh
@@ -391,7 +391,7 @@ Friend Class AU1x6617
         End Try
 
         TraceHelp.finTrace(Me.GetType.ToString, "Test", "Ok")
-        Return (New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready))
+        Return (New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok))
     End Function
 #End Region
 
@@ -408,15 +408,15 @@ Friend Class AU1x6617
             Dim readyState As AssignedUnit.ReadyState
 
             readyState = My.Component.TestComplete.CommonTasks()
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only a NotReady state leads to closing the files in the working folder. Any
                 ' other non-ready state is returned with the files left as they are. If the
                 ' close fails, its state is returned instead of the original one.
-                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.NotReady Then
+                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
 
                     Dim closeState As AssignedUnit.ReadyState
                     closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-                    If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                    If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.finTrace(Me.GetType.ToString, "TestComplete")
                         Return closeState
                     End If
@@ -434,7 +434,7 @@ Friend Class AU1x6617
 
             'Close other files
             readyState = My.Component.TestComplete.CloseOtherFiles()
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.finTrace(Me.GetType.ToString, "TestComplete")
                 Return readyState
             End If
@@ -444,7 +444,7 @@ Friend Class AU1x6617
 
             'Close the application and the file if they have been started by the AU 
             readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.finTrace(Me.GetType.ToString, "TestComplete")
                 Return readyState
             End If

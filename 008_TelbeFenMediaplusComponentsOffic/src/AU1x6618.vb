@@ -65,12 +65,12 @@ Friend Class AU1x6618
             rs = My.Component.PreInit.initAU(Me.Resources)
             ' This early return does not close the trace started above. Every other early return
             ' in this method does close it.
-            If rs.ReadyState <> enuReadyState.ReadySucceeded Then
+            If rs.ReadyState <> enuReadyState.Ok Then
                 Return rs
             End If
             'Contrôle du contexte d'exécution
             rs = My.Component.PreInit.IsValidApplication()
-            If rs.ReadyState <> enuReadyState.ReadySucceeded Then
+            If rs.ReadyState <> enuReadyState.Ok Then
                 'Fin de la trace
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return rs
@@ -138,7 +138,7 @@ Friend Class AU1x6618
 
             'Taches supplémentaires (/!\ A appeler en premier dans la fonction Init() /!\ )
             rs = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
-            If rs.ReadyState <> enuReadyState.ReadySucceeded Then
+            If rs.ReadyState <> enuReadyState.Ok Then
                 'Fin de la trace
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return rs
@@ -207,7 +207,7 @@ Friend Class AU1x6618
             Dim rs As ReadyState 'Ready State
             rs = My.Component.InitComplete.CommonTasks()
 
-            If rs.ReadyState <> enuReadyState.ReadySucceeded Then
+            If rs.ReadyState <> enuReadyState.Ok Then
                 'Fin de la trace
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return rs
@@ -225,7 +225,7 @@ Friend Class AU1x6618
 
             'Taches supplémentaires finales
             rs = My.Component.InitComplete.FinalTasks()
-            If rs.ReadyState <> enuReadyState.ReadySucceeded Then
+            If rs.ReadyState <> enuReadyState.Ok Then
                 'Fin de la trace
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return rs
@@ -275,7 +275,7 @@ Friend Class AU1x6618
             'Taches supplémentaires
             rs = My.Component.PreTest.CommonTasks()
 
-            If rs.ReadyState <> enuReadyState.ReadySucceeded Then
+            If rs.ReadyState <> enuReadyState.Ok Then
                 'Fin de la trace
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rs
@@ -286,7 +286,7 @@ Friend Class AU1x6618
 
             'Test si la base de données est ouverte
             rs = My.Component.PreTest.IsDatabaseOpened(Paths("File_DestinationName_1"), Paths)
-            If rs.ReadyState <> enuReadyState.ReadySucceeded Then
+            If rs.ReadyState <> enuReadyState.Ok Then
                 'Fin de la trace
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rs
@@ -294,21 +294,21 @@ Friend Class AU1x6618
 
             'Test d'existence (requete et tables) et contrôle de leur mode d'affichage
             rs = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("var_queryCommandes_Name"), Microsoft.Office.Interop.Access.AcObjectType.acQuery)
-            If rs.ReadyState <> enuReadyState.ReadySucceeded Then
+            If rs.ReadyState <> enuReadyState.Ok Then
                 'Fin de la trace
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rs
             End If
 
             rs = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("var_tableCommandes_Name"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If rs.ReadyState <> enuReadyState.ReadySucceeded Then
+            If rs.ReadyState <> enuReadyState.Ok Then
                 'Fin de la trace
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rs
             End If
 
             rs = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("var_tableContacts_Name"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If rs.ReadyState <> enuReadyState.ReadySucceeded Then
+            If rs.ReadyState <> enuReadyState.Ok Then
                 'Fin de la trace
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rs
@@ -316,7 +316,7 @@ Friend Class AU1x6618
 
             'Test si la base de données est en mode EditMode
             rs = My.Component.PreTest.IsInEditMode(False)
-            If rs.ReadyState <> enuReadyState.ReadySucceeded Then
+            If rs.ReadyState <> enuReadyState.Ok Then
                 'Fin de la trace
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rs
@@ -324,21 +324,21 @@ Friend Class AU1x6618
 
             'Test si la requetes et les tables sont ouvertes
             rs = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("var_queryCommandes_Name"), Microsoft.Office.Interop.Access.AcObjectType.acQuery)
-            If rs.ReadyState <> enuReadyState.ReadySucceeded Then
+            If rs.ReadyState <> enuReadyState.Ok Then
                 'Fin de la trace
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rs
             End If
 
             rs = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("var_tableCommandes_Name"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If rs.ReadyState <> enuReadyState.ReadySucceeded Then
+            If rs.ReadyState <> enuReadyState.Ok Then
                 'Fin de la trace
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rs
             End If
 
             rs = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("var_tableContacts_Name"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If rs.ReadyState <> enuReadyState.ReadySucceeded Then
+            If rs.ReadyState <> enuReadyState.Ok Then
                 'Fin de la trace
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rs
@@ -346,13 +346,13 @@ Friend Class AU1x6618
 
             'vérification si les champs requis devant être présents dans chaque table des champs a bien ete ajoutés
             rs = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("var_tableCommandes_Name"), initFieldCommandesTable)
-            If rs.ReadyState <> enuReadyState.ReadySucceeded Then
+            If rs.ReadyState <> enuReadyState.Ok Then
                 'Fin de la trace
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rs
             End If
             rs = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("var_tableContacts_Name"), initFieldContactsTable)
-            If rs.ReadyState <> enuReadyState.ReadySucceeded Then
+            If rs.ReadyState <> enuReadyState.Ok Then
                 'Fin de la trace
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rs
@@ -360,7 +360,7 @@ Friend Class AU1x6618
 
             'verification que la requete queryCommandes est differente de la requete SQL fournie par Access
             rs = My.Component.PreTest.SQLQueryOK(My.Component.Resources.AuResources.GetStringValue("var_queryCommandes_Name"), sqlInitString)
-            If rs.ReadyState <> enuReadyState.ReadySucceeded Then
+            If rs.ReadyState <> enuReadyState.Ok Then
                 'Fin de la trace
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rs
@@ -368,7 +368,7 @@ Friend Class AU1x6618
 
             'Taches supplémentaires finales
             rs = My.Component.PreTest.FinalTasks()
-            If rs.ReadyState <> enuReadyState.ReadySucceeded Then
+            If rs.ReadyState <> enuReadyState.Ok Then
                 'Fin de la trace
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rs
@@ -438,7 +438,7 @@ Friend Class AU1x6618
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
                 'Fin de la trace
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return New ReadyState(enuReadyState.ReadySucceeded)
+                Return New ReadyState(enuReadyState.Ok)
             End If
 
             'implementation de la liste contenant toutes les requetes basées uniquement sur la table commandes
@@ -457,7 +457,7 @@ Friend Class AU1x6618
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 'Fin de la trace
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New ReadyState(enuReadyState.ReadySucceeded)
+                Return New ReadyState(enuReadyState.Ok)
             End If
 
             'implementation de la liste de la requete qui regroupe les donnée sur le champ vendeur
@@ -476,7 +476,7 @@ Friend Class AU1x6618
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
                 'Fin de la trace
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New ReadyState(enuReadyState.ReadySucceeded)
+                Return New ReadyState(enuReadyState.Ok)
             End If
 
             'création et initialisation de boolean(le Pivot est une colonne, la transformation est appliquée à une valeur de champ)
@@ -511,7 +511,7 @@ Friend Class AU1x6618
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_D")
                 'Fin de la trace
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
-                Return New ReadyState(enuReadyState.ReadySucceeded)
+                Return New ReadyState(enuReadyState.Ok)
             End If
 
             'si pivot le mois existe effectivement, on verifie alors l'existance de la fonction de regroupememt COUNT
@@ -519,7 +519,7 @@ Friend Class AU1x6618
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_E")
                 'Fin de la trace
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_E")
-                Return New ReadyState(enuReadyState.ReadySucceeded)
+                Return New ReadyState(enuReadyState.Ok)
             Else 'si la Transfomation existe effectivement
                 result.Score = 100
                 result.Message = My.Component.Resources.AuResources.HtmlWellDone
@@ -555,7 +555,7 @@ Friend Class AU1x6618
         'Fin de la trace
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
 
-        Return New ReadyState(enuReadyState.ReadySucceeded)
+        Return New ReadyState(enuReadyState.Ok)
 
     End Function
 
@@ -571,14 +571,14 @@ Friend Class AU1x6618
             Dim rs As ReadyState 'Ready State
             rs = My.Component.TestComplete.CommonTasks()
 
-            If rs.ReadyState <> enuReadyState.ReadySucceeded Then
+            If rs.ReadyState <> enuReadyState.Ok Then
                 ' Only a ReadyFailed state triggers closing files in the working folder before
                 ' returning. Other non-success states return straight away.
-                If rs.ReadyState = enuReadyState.ReadyFailed Then
+                If rs.ReadyState = enuReadyState.Ko Then
                     Dim rsClose As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     ' If closing fails, its state is returned in place of the original CommonTasks
                     ' state.
-                    If rsClose.ReadyState <> enuReadyState.ReadySucceeded Then
+                    If rsClose.ReadyState <> enuReadyState.Ok Then
                         'Fin de la trace
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return rsClose
@@ -596,7 +596,7 @@ Friend Class AU1x6618
 
             rs = My.Component.TestComplete.CloseOtherFiles()
 
-            If rs.ReadyState <> enuReadyState.ReadySucceeded Then
+            If rs.ReadyState <> enuReadyState.Ok Then
                 'Fin de la trace
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return rs
@@ -608,7 +608,7 @@ Friend Class AU1x6618
             ' Files in the working folder are closed before finalTasks receives that folder.
             rs = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
 
-            If rs.ReadyState <> enuReadyState.ReadySucceeded Then
+            If rs.ReadyState <> enuReadyState.Ok Then
                 'Fin de la trace
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return rs

@@ -1,6 +1,6 @@
 Imports TelbeFen.Mediaplus.Client.Plugin.Interfaces
 Imports TelbeFen.Mediaplus.Client.Plugin.Base
-Imports TelbeFen.Mediaplus.Components.Office.V2013.Access.My.Component
+Imports TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component
 Imports TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.Tools
 Imports TelbeFen.Common.Exceptions
 
@@ -65,12 +65,12 @@ Friend Class AU1x6101
         Try
             Dim eta As AssignedUnit.ReadyState
 
-            eta = Component.PreInit.initAU(Me.Resources)
+            eta = My.Component.PreInit.initAU(Me.Resources)
             If eta.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
                 Return eta
             End If
 
-            eta = Component.PreInit.IsValidApplication()
+            eta = My.Component.PreInit.IsValidApplication()
             If eta.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return eta
@@ -82,17 +82,17 @@ Friend Class AU1x6101
 
             ' Registry values are saved before the recent-file and recent-folder entries below
             ' are cleared.
-            Component.PreInit.SaveRegistryValues(Me.userParameters)
+            My.Component.PreInit.SaveRegistryValues(Me.userParameters)
 
             Dim clean_registry As New CleanRegistry
 
-            clean_registry.CleanRecentFiles(Component.Resources.AuResources.GetStringValue("File_DestinationName_1"))
-            clean_registry.CleanRecentFolders(Component.Resources.AuResources.GetStringValue("JalralorExercise_Folder"))
+            clean_registry.CleanRecentFiles(My.Component.Resources.AuResources.GetStringValue("File_DestinationName_1"))
+            clean_registry.CleanRecentFolders(My.Component.Resources.AuResources.GetStringValue("JalralorExercise_Folder"))
 
-            Component.PreInit.CommonTasks()
+            My.Component.PreInit.CommonTasks()
 
-            Component.PreInit.SaveParamUser(Me.userParameters)
-            Component.PreInit.FinalTasks(Me.userParameters)
+            My.Component.PreInit.SaveParamUser(Me.userParameters)
+            My.Component.PreInit.FinalTasks(Me.userParameters)
 
         Catch ex As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
@@ -115,31 +115,31 @@ Friend Class AU1x6101
 
         TraceHelp.DebutTrace(Me.GetType.ToString, "Init")
 
-        Dim filesInfos As Component.FileInfos
-        Dim foldersinfos As Component.FolderInfos
+        Dim filesInfos As Client.Plugin.Base.Component.FileInfos
+        Dim foldersinfos As Client.Plugin.Base.Component.FolderInfos
 
         Try
 
             Dim eta As AssignedUnit.ReadyState
 
-            eta = Component.Init.CommonTasks(Component.Resources.AuResources)
+            eta = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
             If eta.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return eta
             End If
 
-            foldersinfos = New Component.FolderInfos
+            foldersinfos = New Client.Plugin.Base.Component.FolderInfos
             foldersinfos.SourceFolder = Paths.SourceFilePath
             foldersinfos.DestinationFolder = Paths.WorkingFolder
             ' One source-to-destination pair. Test later expects the learner to have this
             ' destination name open at Paths("File_DestinationName_1").
-            filesInfos = New Component.FileInfos(Component.Resources.AuResources.GetStringValue("File_SourceName_1"), Component.Resources.AuResources.GetStringValue("File_DestinationName_1"))
+            filesInfos = New Client.Plugin.Base.Component.FileInfos(My.Component.Resources.AuResources.GetStringValue("File_SourceName_1"), My.Component.Resources.AuResources.GetStringValue("File_DestinationName_1"))
             foldersinfos.FileInfosList.Add(filesInfos)
 
 
-            Component.FileSystem.FileCopy(foldersinfos, False)
+            Client.Plugin.Base.Component.FileSystem.FileCopy(foldersinfos, False)
 
-            Component.Init.FinalTasks()
+            My.Component.Init.FinalTasks()
 
 
         Catch ex As WindowsApplicationException
@@ -170,12 +170,12 @@ Friend Class AU1x6101
         Try
             Dim eta As AssignedUnit.ReadyState
 
-            eta = Component.InitComplete.CommonTasks()
+            eta = My.Component.InitComplete.CommonTasks()
             If eta.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return eta
             End If
-            eta = Component.InitComplete.FinalTasks()
+            eta = My.Component.InitComplete.FinalTasks()
             If eta.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return eta
@@ -207,7 +207,7 @@ Friend Class AU1x6101
         Try
             Dim eta As AssignedUnit.ReadyState
 
-            eta = Component.PreTest.CommonTasks()
+            eta = My.Component.PreTest.CommonTasks()
             If eta.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return eta
@@ -217,14 +217,14 @@ Friend Class AU1x6101
             ApplicationManager.Activate()
 
 
-            eta = Component.PreTest.IsInEditMode(False)
+            eta = My.Component.PreTest.IsInEditMode(False)
             If eta.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return eta
             End If
 
 
-            eta = Component.PreTest.FinalTasks()
+            eta = My.Component.PreTest.FinalTasks()
             If eta.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return eta
@@ -265,7 +265,7 @@ Friend Class AU1x6101
             ' workspace has a database open; with none open, the learner gets response A.
             If ApplicationManager.Application.DBEngine.Workspaces.Item(0).Databases.Count = 0 Then
                 result.Score = 0
-                result.Message = Component.Resources.AuResources.GetStringValue("Html_Response_A")
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
             End If
@@ -274,14 +274,14 @@ Friend Class AU1x6101
             ' expected file name has. For example, with a 10-character name and the path
             ' "c:\work\exercise.x", only "exercise.x" is kept. If the path is shorter than the
             ' name, the whole path is kept.
-            strfilename = Strings.Right(Paths.encodePath(Paths.formatLocalSkyDrivePath(ApplicationManager.Application.CurrentDb().Name, "")).ToLower, Component.Resources.AuResources.GetStringValue("File_DestinationName_1").Length)
+            strfilename = Strings.Right(Paths.encodePath(Paths.formatLocalSkyDrivePath(ApplicationManager.Application.CurrentDb().Name, "")).ToLower, My.Component.Resources.AuResources.GetStringValue("File_DestinationName_1").Length)
 
             ' Parses as (strfilename = expected) = False, so this is true when the file name
             ' differs. The name is tested before the full path so that a wrong file gives
             ' response A, and the right file in the wrong place gives response B.
-            If strfilename = Component.Resources.AuResources.GetStringValue("File_DestinationName_1").ToLower = False Then
+            If strfilename = My.Component.Resources.AuResources.GetStringValue("File_DestinationName_1").ToLower = False Then
                 result.Score = 0
-                result.Message = Component.Resources.AuResources.GetStringValue("Html_Response_A")
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
             End If
@@ -290,7 +290,7 @@ Friend Class AU1x6101
             ' same name was opened from somewhere other than the working copy.
             If Paths.encodePath(Paths.formatLocalSkyDrivePath(ApplicationManager.Application.CurrentDb().Name, "")).ToLower <> (Paths("File_DestinationName_1")).ToLower Then
                 result.Score = 0
-                result.Message = Component.Resources.AuResources.GetStringValue("Html_Response_B")
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
             End If
@@ -299,14 +299,14 @@ Friend Class AU1x6101
             ' including zero, gives response C.
             If ApplicationManager.Application.CurrentDb.TableDefs.Count <> 16 And ApplicationManager.Application.CurrentDb.TableDefs.Count <> 17 Then
                 result.Score = 0
-                result.Message = Component.Resources.AuResources.GetStringValue("Html_Response_C")
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
             End If
 
             ' Reached only after all three checks pass.
             result.Score = 100
-            result.Message = Component.Resources.AuResources.HtmlWellDone
+            result.Message = My.Component.Resources.AuResources.HtmlWellDone
 
         Catch ex As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "Test")
@@ -332,14 +332,14 @@ Friend Class AU1x6101
         TraceHelp.DebutTrace(Me.GetType.ToString, "TestComplete")
         Try
             Dim etb As AssignedUnit.ReadyState
-            etb = Component.TestComplete.CommonTasks()
+            etb = My.Component.TestComplete.CommonTasks()
             If etb.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
-                ' On a Warning, files in the working folder are still closed before the
+                ' On Ko, files in the working folder are still closed before the
                 ' warning is returned. On any other non-OK state, it is returned at once. In
                 ' both cases the parameter restores below are skipped.
-                If etb.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Warning Then
+                If etb.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
 
-                    Dim eta = Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
+                    Dim eta = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
                     If eta.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return eta
@@ -353,11 +353,11 @@ Friend Class AU1x6101
 
             ' Database parameters are restored while the working file is still open; keep this
             ' step before CloseWorkingFile.
-            Component.TestComplete.RestoreParamDatabase(userParameters)
+            My.Component.TestComplete.RestoreParamDatabase(userParameters)
 
-            Component.TestComplete.CloseWorkingFile(Paths("File_DestinationName_1"), Paths)
+            My.Component.TestComplete.CloseWorkingFile(Paths("File_DestinationName_1"), Paths)
 
-            etb = Component.TestComplete.CloseOtherFiles()
+            etb = My.Component.TestComplete.CloseOtherFiles()
             If etb.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return etb
@@ -365,17 +365,17 @@ Friend Class AU1x6101
 
             ' User parameters are restored only after the working file and the other files
             ' have been closed.
-            Component.TestComplete.RestoreParamUser(userParameters)
+            My.Component.TestComplete.RestoreParamUser(userParameters)
 
             ' Second pass over the working folder, so that finalTasks runs only when nothing
             ' there is still open.
-            etb = Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
+            etb = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
             If etb.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return etb
             End If
 
-            Component.TestComplete.finalTasks(Paths.WorkingFolder)
+            My.Component.TestComplete.finalTasks(Paths.WorkingFolder)
 
         Catch ex As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

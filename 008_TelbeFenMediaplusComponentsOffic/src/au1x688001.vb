@@ -41,7 +41,7 @@ Friend Class AU1x688001
 
             ' An initAU failure is returned as is, which skips the file check, the container
             ' set-up and MyBase.PreInit.
-            If result.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.isOk Then Return result
+            If result.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return result
 
             ' Check for Html file
             Dim htmlFilePath As String = common.CombineUrl(Paths.BaseAnimatedAusUri, New String() _
@@ -51,7 +51,7 @@ Friend Class AU1x688001
             ' The path built here must match the one Init passes to SetContentPath, because
             ' both are built from the same two resource keys.
             result = My.Component.[PreInit].IsHtmlFileExist(htmlFilePath)
-            If result.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.isOk Then Return result
+            If result.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return result
 
             ' pre initiate Html Container
             My.Component.ApplicationManager.InitHtmlContainer(My.Component.Resources.AuResources.Title)
@@ -182,7 +182,7 @@ Friend Class AU1x688001
         ' This returns isOk directly instead of calling MyBase.Test, so a score of 0 still
         ' reports isOk; the pass or fail outcome is carried only by result.Score.
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.isOk)
+        Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Overrides Function TestComplete() As Base.AssignedUnit.ReadyState

@@ -58,25 +58,25 @@ Namespace Tools
         ''' The order matters: getCurrentDefaultFolder returns the first folder whose path is
         ''' contained in the checked path.
         ''' </summary>
-        Public defaultFolder() As Outlook.OlDefaultFolders = { _
-            Outlook.OlDefaultFolders.olFolderContacts, _
-            Outlook.OlDefaultFolders.olFolderDeletedItems, _
-            Outlook.OlDefaultFolders.olFolderInbox, _
-            Outlook.OlDefaultFolders.olFolderNotes, _
-            Outlook.OlDefaultFolders.olFolderTasks, _
-            Outlook.OlDefaultFolders.olFolderCalendar, _
-            Outlook.OlDefaultFolders.olFolderSentMail}
+        Public defaultFolder() As Microsoft.Office.Interop.Outlook.OlDefaultFolders = { _
+            Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderContacts, _
+            Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderDeletedItems, _
+            Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderInbox, _
+            Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderNotes, _
+            Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderTasks, _
+            Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderCalendar, _
+            Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderSentMail}
 
         ''' <summary>
         ''' getFolderType returns the first of these types equal to the folder's DefaultItemType.
         ''' </summary>
-        Private navigationFolder() As Outlook.OlItemType = {Outlook.OlItemType.olAppointmentItem, _
-            Outlook.OlItemType.olContactItem, _
-            Outlook.OlItemType.olDistributionListItem, _
-            Outlook.OlItemType.olJournalItem, _
-            Outlook.OlItemType.olMailItem, _
-            Outlook.OlItemType.olNoteItem, _
-            Outlook.OlItemType.olTaskItem}
+        Private navigationFolder() As Microsoft.Office.Interop.Outlook.OlItemType = {Microsoft.Office.Interop.Outlook.OlItemType.olAppointmentItem, _
+            Microsoft.Office.Interop.Outlook.OlItemType.olContactItem, _
+            Microsoft.Office.Interop.Outlook.OlItemType.olDistributionListItem, _
+            Microsoft.Office.Interop.Outlook.OlItemType.olJournalItem, _
+            Microsoft.Office.Interop.Outlook.OlItemType.olMailItem, _
+            Microsoft.Office.Interop.Outlook.OlItemType.olNoteItem, _
+            Microsoft.Office.Interop.Outlook.OlItemType.olTaskItem}
 
 #End Region
 
@@ -90,12 +90,12 @@ Namespace Tools
         ''' <param name="folder">objet outlook.MAPIFolder</param>
         ''' <returns>Objet Outlook.OlDefaultFolders</returns>
         ''' -----------------------------------------------------------------------------
-        Public Function getCurrentDefaultFolder(ByVal folder As Outlook.MAPIFolder) As Outlook.OlDefaultFolders
+        Public Function getCurrentDefaultFolder(ByVal folder As Microsoft.Office.Interop.Outlook.MAPIFolder) As Microsoft.Office.Interop.Outlook.OlDefaultFolders
 
             TraceHelp.DebutTrace("Common", "getCurrentDefaultFolderType")
 
             Try
-                Dim ofolder As Outlook.OlDefaultFolders
+                Dim ofolder As Microsoft.Office.Interop.Outlook.OlDefaultFolders
 
                 For Each ofolder In defaultFolder
                     ' Paths are lowercased and compared by containment, so a subfolder maps to its
@@ -142,7 +142,7 @@ Namespace Tools
             ' at any account.
             If registry.automaticProfil = False Then
 
-                For Each account As Outlook.Account In My.Component.ApplicationManager.Application.Session.Accounts()
+                For Each account As Microsoft.Office.Interop.Outlook.Account In My.Component.ApplicationManager.Application.Session.Accounts()
 
                     If Not account.DeliveryStore Is Nothing Then
                         ' Only the account whose delivery store is the session's default store
@@ -150,9 +150,9 @@ Namespace Tools
                         ' returns None (0).
                         If account.DeliveryStore.StoreID = My.Component.ApplicationManager.Application.Session.DefaultStore.StoreID Then
                             Select Case account.AccountType
-                                Case Outlook.OlAccountType.olExchange
+                                Case Microsoft.Office.Interop.Outlook.OlAccountType.olExchange
                                     Return enuAccountType.Exchange
-                                Case Outlook.OlAccountType.olEas
+                                Case Microsoft.Office.Interop.Outlook.OlAccountType.olEas
                                     Return enuAccountType.EAS
                                 Case Else
                                     Return enuAccountType.OtherAccount
@@ -183,7 +183,7 @@ Namespace Tools
         ''' -----------------------------------------------------------------------------
         Public Function isProfilConnected() As Boolean
 
-            Dim oStore As Outlook.Store = Nothing
+            Dim oStore As Microsoft.Office.Interop.Outlook.Store = Nothing
             ' Reading DefaultStore can throw when no profile is loaded. The error is swallowed,
             ' which leaves oStore as Nothing and makes the result False.
             Try
@@ -214,8 +214,8 @@ Namespace Tools
 
             ' Or evaluates all three conditions. An offline or cached-offline Exchange mode, or a
             ' session with no accounts at all, counts as offline.
-            If My.Component.ApplicationManager.Application.Session.ExchangeConnectionMode = Outlook.OlExchangeConnectionMode.olOffline _
-                Or My.Component.ApplicationManager.Application.Session.ExchangeConnectionMode = Outlook.OlExchangeConnectionMode.olCachedOffline _
+            If My.Component.ApplicationManager.Application.Session.ExchangeConnectionMode = Microsoft.Office.Interop.Outlook.OlExchangeConnectionMode.olOffline _
+                Or My.Component.ApplicationManager.Application.Session.ExchangeConnectionMode = Microsoft.Office.Interop.Outlook.OlExchangeConnectionMode.olCachedOffline _
                 Or My.Component.ApplicationManager.Application.Session.Accounts.Count = 0 Then
                 Return enuConnectionType.OffLine
             Else
@@ -232,12 +232,12 @@ Namespace Tools
         ''' <param name="folder">objet outlook.MAPIFolder</param>
         ''' <returns>Objet Outlook.OlItemType</returns>
         ''' -----------------------------------------------------------------------------
-        Public Function getFolderType(ByVal folder As Outlook.MAPIFolder) As Outlook.OlItemType
+        Public Function getFolderType(ByVal folder As Microsoft.Office.Interop.Outlook.MAPIFolder) As Microsoft.Office.Interop.Outlook.OlItemType
 
             TraceHelp.DebutTrace("Common", "getCurrentDefaultFolderType")
 
             Try
-                Dim ofolder As Outlook.OlDefaultFolders
+                Dim ofolder As Microsoft.Office.Interop.Outlook.OlDefaultFolders
 
                 For Each ofolder In navigationFolder
                     If folder.DefaultItemType = ofolder Then
@@ -277,12 +277,12 @@ Namespace Tools
         '''     Une collection(Items Outlook) de l'objet
         ''' </returns>
         ''' -----------------------------------------------------------------------------
-        Public Function getItems(ByVal item As Object) As Outlook.Items
+        Public Function getItems(ByVal item As Object) As Microsoft.Office.Interop.Outlook.Items
 
             Try
                 ' Items is reached through late binding, so any object exposing it works. Any
                 ' failure, including a missing member, returns Nothing.
-                Return CType(item.GetType().InvokeMember("Items", BindingFlags.InvokeMethod, Nothing, item, Nothing), Outlook.Items)
+                Return CType(item.GetType().InvokeMember("Items", BindingFlags.InvokeMethod, Nothing, item, Nothing), Microsoft.Office.Interop.Outlook.Items)
 
             Catch ex As Exception
 
@@ -336,11 +336,11 @@ Namespace Tools
         ''' -----------------------------------------------------------------------------
         Public Sub restoreDefaultFolder(ByVal userParameters As UserParameters)
 
-            Dim activeFolder As Outlook.MAPIFolder = Nothing
-            Dim explorer As Outlook.Explorer = Nothing
-            Dim oView As Outlook.View = Nothing
-            Dim folder As Outlook.MAPIFolder = Nothing
-            Dim calendarView As Outlook.CalendarView = Nothing
+            Dim activeFolder As Microsoft.Office.Interop.Outlook.MAPIFolder = Nothing
+            Dim explorer As Microsoft.Office.Interop.Outlook.Explorer = Nothing
+            Dim oView As Microsoft.Office.Interop.Outlook.View = Nothing
+            Dim folder As Microsoft.Office.Interop.Outlook.MAPIFolder = Nothing
+            Dim calendarView As Microsoft.Office.Interop.Outlook.CalendarView = Nothing
 
             TraceHelp.DebutTrace("Common", "restoreDefaultFolder")
 
@@ -353,7 +353,7 @@ Namespace Tools
                     ' With no explorer open, a new one is created on the saved folder. Otherwise
                     ' the active explorer is reused and switched to that folder.
                     If My.Component.ApplicationManager.Application.Explorers.Count = 0 Then
-                        explorer = My.Component.ApplicationManager.Application.Explorers.Add(activeFolder, Outlook.OlFolderDisplayMode.olFolderDisplayNormal)
+                        explorer = My.Component.ApplicationManager.Application.Explorers.Add(activeFolder, Microsoft.Office.Interop.Outlook.OlFolderDisplayMode.olFolderDisplayNormal)
                     Else
                         explorer = My.Component.ApplicationManager.Application.ActiveExplorer
                         explorer.CurrentFolder = activeFolder
@@ -364,8 +364,8 @@ Namespace Tools
                     ' If the saved folder cannot be found, a new explorer falls back to the Inbox.
                     ' An existing explorer keeps whatever folder it already shows.
                     If My.Component.ApplicationManager.Application.Explorers.Count = 0 Then
-                        folder = My.Component.ApplicationManager.Application.GetNamespace("MAPI").GetDefaultFolder(Outlook.OlDefaultFolders.olFolderInbox)
-                        explorer = My.Component.ApplicationManager.Application.Explorers.Add(folder, Outlook.OlFolderDisplayMode.olFolderDisplayNormal)
+                        folder = My.Component.ApplicationManager.Application.GetNamespace("MAPI").GetDefaultFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderInbox)
+                        explorer = My.Component.ApplicationManager.Application.Explorers.Add(folder, Microsoft.Office.Interop.Outlook.OlFolderDisplayMode.olFolderDisplayNormal)
                     Else
                         explorer = My.Component.ApplicationManager.Application.ActiveExplorer
                     End If
@@ -379,7 +379,7 @@ Namespace Tools
                 If userParameters.countExplorers <> 0 Then
                     explorer.WindowState = userParameters.explorerWindowState
                 Else
-                    explorer.WindowState = Outlook.OlWindowState.olMaximized
+                    explorer.WindowState = Microsoft.Office.Interop.Outlook.OlWindowState.olMaximized
                 End If
 
                 If Not explorer.CurrentFolder Is Nothing Then
@@ -395,7 +395,7 @@ Namespace Tools
 
                     ' The calendar date is restored only when a saved date exists and the active
                     ' explorer's current view is a calendar view.
-                    If Not userParameters.currentViewCalendarDate Is Nothing AndAlso TypeOf (My.Component.ApplicationManager.Application.ActiveExplorer.CurrentFolder.CurrentView) Is Outlook.CalendarView Then
+                    If Not userParameters.currentViewCalendarDate Is Nothing AndAlso TypeOf (My.Component.ApplicationManager.Application.ActiveExplorer.CurrentFolder.CurrentView) Is Microsoft.Office.Interop.Outlook.CalendarView Then
 
                         calendarView = My.Component.ApplicationManager.Application.ActiveExplorer.CurrentFolder.CurrentView
 
@@ -437,10 +437,10 @@ Namespace Tools
         '''     Etat de la fenêtre de l'explorateur
         ''' </param>
         ''' -----------------------------------------------------------------------------
-        Public Sub displayExplorer(ByVal olTypefolder As Outlook.OlDefaultFolders, ByVal estate As Outlook.OlWindowState)
+        Public Sub displayExplorer(ByVal olTypefolder As Microsoft.Office.Interop.Outlook.OlDefaultFolders, ByVal estate As Microsoft.Office.Interop.Outlook.OlWindowState)
 
-            Dim explorer As Outlook.Explorer = Nothing
-            Dim folder As Outlook.MAPIFolder = Nothing
+            Dim explorer As Microsoft.Office.Interop.Outlook.Explorer = Nothing
+            Dim folder As Microsoft.Office.Interop.Outlook.MAPIFolder = Nothing
 
             TraceHelp.DebutTrace("Common", "displayExplorer")
 
@@ -449,7 +449,7 @@ Namespace Tools
                 folder = My.Component.ApplicationManager.Application.GetNamespace("MAPI").GetDefaultFolder(olTypefolder)
 
                 If My.Component.ApplicationManager.Application.Explorers.Count = 0 Then
-                    explorer = My.Component.ApplicationManager.Application.Explorers.Add(folder, Outlook.OlFolderDisplayMode.olFolderDisplayNormal)
+                    explorer = My.Component.ApplicationManager.Application.Explorers.Add(folder, Microsoft.Office.Interop.Outlook.OlFolderDisplayMode.olFolderDisplayNormal)
                 Else
                     explorer = My.Component.ApplicationManager.Application.ActiveExplorer
                     explorer.SelectFolder(folder)
@@ -459,7 +459,7 @@ Namespace Tools
                 explorer.Activate()
                 ' The window always passes through olNormalWindow before the requested state is
                 ' applied.
-                explorer.WindowState = Outlook.OlWindowState.olNormalWindow
+                explorer.WindowState = Microsoft.Office.Interop.Outlook.OlWindowState.olNormalWindow
                 explorer.WindowState = estate
 
                 ' This runs after the explorer is shown and activated, because
@@ -498,7 +498,7 @@ Namespace Tools
         '''     folder outlook
         ''' </param>
         ''' -----------------------------------------------------------------------------
-        Public Sub displayFolder(ByVal folder As Outlook.MAPIFolder)
+        Public Sub displayFolder(ByVal folder As Microsoft.Office.Interop.Outlook.MAPIFolder)
 
             TraceHelp.DebutTrace("Common", "displayFolder")
 
@@ -536,7 +536,7 @@ Namespace Tools
         ''' <param name="eType">Type de l'objet Outlook</param>
         ''' <returns>Object</returns>
         ''' -----------------------------------------------------------------------------
-        Public Function getObjectTaggedFromInspector(ByVal TagName As String, ByVal eType As Outlook.OlItemType) As Object
+        Public Function getObjectTaggedFromInspector(ByVal TagName As String, ByVal eType As Microsoft.Office.Interop.Outlook.OlItemType) As Object
             Dim testObject As Object = Nothing
 
             TraceHelp.DebutTrace("Common", "getObjectTaggedFromInspector")
@@ -548,7 +548,7 @@ Namespace Tools
                 ' released in Finally.
                 testObject = My.Component.ApplicationManager.Application.CreateItem(eType)
 
-                For Each inspector As Outlook.Inspector In My.Component.ApplicationManager.Application.Inspectors
+                For Each inspector As Microsoft.Office.Interop.Outlook.Inspector In My.Component.ApplicationManager.Application.Inspectors
 
                     ' Containment matching also accepts message classes derived from the reference
                     ' class. For example, "IPM.Note.Custom" contains "IPM.Note". The first
@@ -601,7 +601,7 @@ Namespace Tools
         '''     view: vue du dossier.
         ''' </returns>
         ''' -----------------------------------------------------------------------------
-        Private Function getView(ByVal folder As Outlook.MAPIFolder, ByVal viewName As String) As Outlook.View
+        Private Function getView(ByVal folder As Microsoft.Office.Interop.Outlook.MAPIFolder, ByVal viewName As String) As Microsoft.Office.Interop.Outlook.View
 
             Dim view As Object = Nothing
 
@@ -635,9 +635,9 @@ Namespace Tools
         '''     Les UserProperties de l'élément, ou Nothing
         ''' </returns>
         ''' -----------------------------------------------------------------------------
-        Public Function getUserProperties(ByVal item As Object) As Outlook.UserProperties
+        Public Function getUserProperties(ByVal item As Object) As Microsoft.Office.Interop.Outlook.UserProperties
 
-            Dim userProperties As Outlook.UserProperties = Nothing
+            Dim userProperties As Microsoft.Office.Interop.Outlook.UserProperties = Nothing
 
             TraceHelp.DebutTrace("Common", "getUserProperties")
 
@@ -738,7 +738,7 @@ Namespace Tools
         '''     False: NO.
         ''' </returns>
         ''' -----------------------------------------------------------------------------
-        Public Function isInspectorOpened(ByVal inspector As Outlook.Inspector) As Boolean
+        Public Function isInspectorOpened(ByVal inspector As Microsoft.Office.Interop.Outlook.Inspector) As Boolean
 
             TraceHelp.DebutTrace("Common", "isInspectorOpened")
 
@@ -800,7 +800,7 @@ Namespace Tools
 
             Try
                 ' Folders report DefaultMessageClass. Every other item reports MessageClass.
-                If TypeOf (item) Is Outlook.MAPIFolder Then
+                If TypeOf (item) Is Microsoft.Office.Interop.Outlook.MAPIFolder Then
                     MsgClass = item.GetType().InvokeMember("DefaultMessageClass", BindingFlags.GetProperty, Nothing, item, Nothing).ToString
                 Else
                     MsgClass = item.GetType().InvokeMember("MessageClass", BindingFlags.GetProperty, Nothing, item, Nothing).ToString
@@ -829,9 +829,9 @@ Namespace Tools
         '''     type MAPIFolder : sous repertoire
         ''' </returns>
         ''' -----------------------------------------------------------------------------
-        Public Function getFolderByName(ByVal rootFolder As Outlook.MAPIFolder, ByVal nameFolder As String) As Outlook.MAPIFolder
+        Public Function getFolderByName(ByVal rootFolder As Microsoft.Office.Interop.Outlook.MAPIFolder, ByVal nameFolder As String) As Microsoft.Office.Interop.Outlook.MAPIFolder
 
-            Dim folder As Outlook.MAPIFolder = Nothing
+            Dim folder As Microsoft.Office.Interop.Outlook.MAPIFolder = Nothing
 
             TraceHelp.DebutTrace("Common", "getFolderByName")
 
@@ -857,9 +857,9 @@ Namespace Tools
         ''' <param name="storeId">objet string.</param>
         ''' <returns>Objet MAPIFolder .</returns>
         ''' -----------------------------------------------------------------------------
-        Private Function getFolderFromId(ByVal entryId As String, ByVal storeId As String) As Outlook.MAPIFolder
+        Private Function getFolderFromId(ByVal entryId As String, ByVal storeId As String) As Microsoft.Office.Interop.Outlook.MAPIFolder
 
-            Dim folder As Outlook.MAPIFolder = Nothing
+            Dim folder As Microsoft.Office.Interop.Outlook.MAPIFolder = Nothing
 
             TraceHelp.DebutTrace("Common", "getFolderFromId")
 

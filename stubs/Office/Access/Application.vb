@@ -29,6 +29,13 @@ Namespace Global.Microsoft.Office.Interop.Access
             pioDoCmd = New DoCmd(Me)
         End Sub
 
+        ''' <summary>The application itself.</summary>
+        Public ReadOnly Property Application As Application
+            Get
+                Return CType(Me, Application)
+            End Get
+        End Property
+
         Public ReadOnly Property DoCmd As DoCmd
             Get
                 Return pioDoCmd

@@ -63,12 +63,21 @@ Namespace Global.Microsoft.Office.Interop.Access.Dao
             Me.owner = owner
         End Sub
 
-        ''' <summary>The default workspace: its databases are the application's current one, if any.</summary>
-        Public ReadOnly Property Workspaces(ByVal index As Object) As Workspace
+        ''' <summary>The one workspace, the default: its databases are the application's current one, if any.</summary>
+        Public ReadOnly Property Workspaces As Workspaces
             Get
-                Return New Workspace(owner)
+                Dim all As New Workspaces()
+                all.Add(New Workspace(owner))
+                Return all
             End Get
         End Property
+    End Class
+
+    Public Class Workspaces
+        Inherits DaoCollection(Of Workspace)
+        Friend Sub New()
+            MyBase.New(Function(w) "#Default Workspace#")
+        End Sub
     End Class
 
     Public Class Workspace
@@ -170,7 +179,8 @@ Namespace Global.Microsoft.Office.Interop.Access.Dao
                         Dim foreignTable As String = t.Name, table As String = CStr(row(2))
                         Dim relation As Relation = all.Items.FirstOrDefault(Function(r) r.Table = table AndAlso r.ForeignTable = foreignTable AndAlso r.Id = CInt(row(0)))
                         If relation Is Nothing Then
-                            relation = New Relation With {.Id = CInt(row(0)), .Table = table, .ForeignTable = foreignTable, .Name = table & foreignTable}
+                            relation = New Relation With {.Id = CInt(row(0)), .Table = table, .ForeignTable = foreignTable, .Name = table & foreignTable,
+                                .Attributes = If(CStr(row(5)) = "CASCADE", RelationAttributeEnum.dbRelationUpdateCascade, 0) Or If(CStr(row(6)) = "CASCADE", RelationAttributeEnum.dbRelationDeleteCascade, 0)}
                             all.Add(relation)
                         End If
                         relation.Fields.Add(New Field With {.Name = CStr(row(4))})
@@ -450,8 +460,12 @@ Namespace Global.Microsoft.Office.Interop.Access.Dao
     End Class
 
     Public Class Field
-        Private database As Database
-        Private table As String
+        Inherits _Field
+    End Class
+
+    Public Class _Field
+        Friend database As Database
+        Friend table As String
         Private pioValue As Object
 
         Public Property Name As String
@@ -548,6 +562,10 @@ Namespace Global.Microsoft.Office.Interop.Access.Dao
     End Class
 
     Public Class Index
+        Inherits _Index
+    End Class
+
+    Public Class _Index
         Public Property Name As String
         Public Property Primary As Boolean
         Public ReadOnly Property Fields As New IndexFields()

@@ -203,6 +203,11 @@ Namespace Global.Microsoft.Office.Interop.Access.Dao
         dbOpenDynamic = 16
     End Enum
 
+    Public Enum RelationAttributeEnum
+        dbRelationUpdateCascade = 256
+        dbRelationDeleteCascade = 4096
+    End Enum
+
     Public Enum QueryDefTypeEnum
         dbQSelect = 0
         dbQCrosstab = 16

@@ -723,6 +723,24 @@ Namespace Global.Microsoft.Office.Interop.Outlook
         Public Property WindowState As OlWindowState = OlWindowState.olNormalWindow
         Public Property Visible As Boolean
 
+        Private pioWordEditor As Object
+
+        ''' <summary>
+        ''' The body's editor: Outlook edits an item's body with Word, so this is a Word document
+        ''' (stubs/Office/Word, found by its ProgID) holding the body, opened by the Word of this Outlook's
+        ''' version on first use and closed with the window.
+        ''' </summary>
+        Public ReadOnly Property WordEditor As Object
+            Get
+                If pioWordEditor Is Nothing Then
+                    Dim word As Object = Microsoft.VisualBasic.Interaction.CreateObject("Word.Application." & pioItem.Application.Version.Split("."c)(0))
+                    pioWordEditor = word.Documents.Add()
+                    pioWordEditor.Content.Text = pioItem.Body
+                End If
+                Return pioWordEditor
+            End Get
+        End Property
+
         Friend ReadOnly Property IsClosed As Boolean
             Get
                 Return pioClosed
@@ -749,6 +767,10 @@ Namespace Global.Microsoft.Office.Interop.Outlook
             If pioItem.Application IsNot Nothing Then pioItem.Application.Inspectors.List.Remove(DirectCast(Me, Inspector))
             pioClosed = True
             Visible = False
+            If pioWordEditor IsNot Nothing Then
+                pioWordEditor.Application.Quit()
+                pioWordEditor = Nothing
+            End If
         End Sub
     End Class
 

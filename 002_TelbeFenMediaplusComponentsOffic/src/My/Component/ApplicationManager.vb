@@ -22,7 +22,7 @@ Namespace My.Component
     Friend NotInheritable Class ApplicationManager
 #Region "Propriétés"
 
-        Private Shared outlookApp As Outlook.Application
+        Private Shared outlookApp As Microsoft.Office.Interop.Outlook.Application
 
         Private Shared currentHtmlContainer As HtmlContainerManager
 
@@ -75,11 +75,11 @@ Namespace My.Component
             End Get
         End Property
 
-        Friend Shared Property Application() As Outlook.Application
+        Friend Shared Property Application() As Microsoft.Office.Interop.Outlook.Application
             Get
                 Return outlookApp
             End Get
-            Set(ByVal value As Outlook.Application)
+            Set(ByVal value As Microsoft.Office.Interop.Outlook.Application)
                 outlookApp = value
             End Set
         End Property
@@ -153,7 +153,7 @@ Namespace My.Component
             ' back to creating the application through COM.
             For p As Integer = 1 To 30
 
-                outlookApp = CType(ApplicationManager.getActiveObject("Outlook.Application"), Outlook.Application)
+                outlookApp = CType(ApplicationManager.getActiveObject("Outlook.Application"), Microsoft.Office.Interop.Outlook.Application)
                 If outlookApp IsNot Nothing Then
                     Exit For
                 End If
@@ -306,7 +306,7 @@ Namespace My.Component
                     ' explorer is opened before Quit is called.
                     If outlookApp.Session.CurrentProfileName IsNot Nothing AndAlso outlookApp.Explorers.Count = 0 Then
 
-                        outlookApp.Explorers.Add(Application.GetNamespace("MAPI").GetDefaultFolder(Outlook.OlDefaultFolders.olFolderInbox), Outlook.OlFolderDisplayMode.olFolderDisplayNormal)
+                        outlookApp.Explorers.Add(Application.GetNamespace("MAPI").GetDefaultFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderInbox), Microsoft.Office.Interop.Outlook.OlFolderDisplayMode.olFolderDisplayNormal)
 
                     End If
                     outlookApp.Quit()
@@ -407,7 +407,7 @@ Namespace My.Component
                 End If
 
                 'Création de l'application
-                outlookApp = New Outlook.ApplicationClass
+                outlookApp = New Microsoft.Office.Interop.Outlook.ApplicationClass
                 Dim newProcessID As Integer = GetTotalProcessID(processName)
                 ' If the new total is not a valid process ID, the total taken before the creation
                 ' is used. GetProcessById then throws on 0 or on an unknown ID, and the error
@@ -480,7 +480,7 @@ Namespace My.Component
 
                     outlookApp.ActiveExplorer.Activate()
 
-                    outlookApp.ActiveExplorer.WindowState = Outlook.OlWindowState.olMaximized
+                    outlookApp.ActiveExplorer.WindowState = Microsoft.Office.Interop.Outlook.OlWindowState.olMaximized
 
                     ' On active à nouveau Outlook ( permet de le mettre en arrière plan )
                     AppActivate(outlookProcess.Id)
@@ -686,7 +686,7 @@ Namespace My.Component
                     'Sélectionnner la vue par défaut dans la boite de réception 
                     'idéalement devra être à 2 volets/Message
                     If outlookApp.Explorers.Count = 0 Then
-                        outlookApp.Explorers.Add(outlookApp.GetNamespace("MAPI").GetDefaultFolder(Outlook.OlDefaultFolders.olFolderInbox), Outlook.OlFolderDisplayMode.olFolderDisplayNormal).Display()
+                        outlookApp.Explorers.Add(outlookApp.GetNamespace("MAPI").GetDefaultFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderInbox), Microsoft.Office.Interop.Outlook.OlFolderDisplayMode.olFolderDisplayNormal).Display()
                     End If
                     Activate()
 

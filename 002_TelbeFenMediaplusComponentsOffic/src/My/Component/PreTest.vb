@@ -226,7 +226,7 @@ Namespace My.Component
         ''' Passes only when Folder is selected in the active explorer. A mismatch waits for the
         ''' user instead of restarting, because selecting the folder again is enough to recover.
         ''' </summary>
-        Friend Shared Function isFolderActive(ByVal Folder As Outlook.MAPIFolder) As Client.Plugin.Base.AssignedUnit.ReadyState
+        Friend Shared Function isFolderActive(ByVal Folder As Microsoft.Office.Interop.Outlook.MAPIFolder) As Client.Plugin.Base.AssignedUnit.ReadyState
             Dim mb As New Client.Plugin.Base.V1.Forms.MessageBoxContent
             TraceHelp.DebutTrace("PreTest", "isFolderActive")
             Try
@@ -263,7 +263,7 @@ Namespace My.Component
         ''' Receives a folder the caller has already looked up and does no lookup itself. Nothing
         ''' means the folder is absent and restarts with message C.
         ''' </summary>
-        Friend Shared Function FolderExists(ByVal Folder As Outlook.MAPIFolder) As Client.Plugin.Base.AssignedUnit.ReadyState
+        Friend Shared Function FolderExists(ByVal Folder As Microsoft.Office.Interop.Outlook.MAPIFolder) As Client.Plugin.Base.AssignedUnit.ReadyState
             Dim mb As New Client.Plugin.Base.V1.Forms.MessageBoxContent
             TraceHelp.DebutTrace("PreTest", "FolderExists")
             Try
@@ -301,7 +301,7 @@ Namespace My.Component
         ''' item-count. Both too few and too many items restart. A Nothing folder throws and is
         ''' wrapped.
         ''' </summary>
-        Friend Shared Function isJalralorFolderNumberItemsCorrect(ByVal jalralorFolder As Outlook.MAPIFolder) As Client.Plugin.Base.AssignedUnit.ReadyState
+        Friend Shared Function isJalralorFolderNumberItemsCorrect(ByVal jalralorFolder As Microsoft.Office.Interop.Outlook.MAPIFolder) As Client.Plugin.Base.AssignedUnit.ReadyState
             Dim mb As New Client.Plugin.Base.V1.Forms.MessageBoxContent
             Dim iResNumber As Integer
             iResNumber = 0
@@ -346,7 +346,7 @@ Namespace My.Component
         ''' enough. When it is True, a mail or contact is also compared field by field with the
         ''' resources, and an item of any other type passes once found.
         ''' </summary>
-        Friend Shared Function hasCorrectItemInFolder(ByVal sTagName As String, ByVal jalralorFolder As Outlook.MAPIFolder, ByVal bIsEnifolder As Boolean) As Client.Plugin.Base.AssignedUnit.ReadyState
+        Friend Shared Function hasCorrectItemInFolder(ByVal sTagName As String, ByVal jalralorFolder As Microsoft.Office.Interop.Outlook.MAPIFolder, ByVal bIsEnifolder As Boolean) As Client.Plugin.Base.AssignedUnit.ReadyState
             Dim mb As New Client.Plugin.Base.V1.Forms.MessageBoxContent
             Dim oResult As Object = Nothing
 
@@ -367,16 +367,16 @@ Namespace My.Component
 
                 If bIsEnifolder Then
 
-                    If TypeOf oResult Is Outlook.MailItem Then
+                    If TypeOf oResult Is Microsoft.Office.Interop.Outlook.MailItem Then
                         ' This assignment replaces the flag, so for a mail the result is whatever
                         ' isCorrectMail returns.
-                        bIsItemCorrect = isCorrectMail(CType(oResult, Outlook.MailItem))
+                        bIsItemCorrect = isCorrectMail(CType(oResult, Microsoft.Office.Interop.Outlook.MailItem))
                     End If
-                    If TypeOf oResult Is Outlook.ContactItem Then
+                    If TypeOf oResult Is Microsoft.Office.Interop.Outlook.ContactItem Then
                         ' As above, for a contact the result is whatever isCorrectContact returns.
                         ' It is called without bCheckCategory, so categories are not compared
                         ' here.
-                        bIsItemCorrect = isCorrectContact(CType(oResult, Outlook.ContactItem))
+                        bIsItemCorrect = isCorrectContact(CType(oResult, Microsoft.Office.Interop.Outlook.ContactItem))
                     End If
 
                 End If
@@ -420,7 +420,7 @@ Namespace My.Component
         ''' subject, attachment count and file name, then To, CC and BCC. The mail must carry at
         ''' least one user property.
         ''' </summary>
-        Private Shared Function isCorrectMail(ByVal oMail As Outlook.MailItem) As Boolean
+        Private Shared Function isCorrectMail(ByVal oMail As Microsoft.Office.Interop.Outlook.MailItem) As Boolean
             Dim sMailProperty As String = ""
             Dim iNbExpectedAttachment As Integer
             Dim sExpectedUserName As String = ""
@@ -507,7 +507,7 @@ Namespace My.Component
         ''' folder with eStateType. Like isFolderActive, a mismatch waits for the user instead of
         ''' restarting.
         ''' </summary>
-        Friend Shared Function hasCorrectExplorer(ByVal jalralorExplorer As Outlook.Explorer, ByVal eStateType As Outlook.OlItemType) As Client.Plugin.Base.AssignedUnit.ReadyState
+        Friend Shared Function hasCorrectExplorer(ByVal jalralorExplorer As Microsoft.Office.Interop.Outlook.Explorer, ByVal eStateType As Microsoft.Office.Interop.Outlook.OlItemType) As Client.Plugin.Base.AssignedUnit.ReadyState
             Dim mb As New Client.Plugin.Base.V1.Forms.MessageBoxContent
             TraceHelp.DebutTrace("PreTest", "hasCorrectExplorer")
             Try
@@ -585,18 +585,18 @@ Namespace My.Component
         Friend Shared Function hasStillAttachments() As Client.Plugin.Base.AssignedUnit.ReadyState
             Dim mb As New Client.Plugin.Base.V1.Forms.MessageBoxContent
             Dim bHasAttachment As Boolean = False
-            Dim jalralorFolder As Outlook.MAPIFolder = Nothing
+            Dim jalralorFolder As Microsoft.Office.Interop.Outlook.MAPIFolder = Nothing
 
             TraceHelp.DebutTrace("PreTest", "hasStillAttachments")
             Try
                 ' A Nothing result is treated like a folder without attachments, so it restarts
                 ' instead of raising an error.
-                jalralorFolder = jalralorManager.getJalralorExerciseFolder(Outlook.OlDefaultFolders.olFolderInbox)
+                jalralorFolder = jalralorManager.getJalralorExerciseFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderInbox)
                 If jalralorFolder IsNot Nothing Then
                     ' The folder can hold items other than mails, so each item is type-tested
                     ' before the cast to MailItem.
                     For Each item As Object In jalralorFolder.Items
-                        If TypeOf (item) Is Outlook.MailItem AndAlso CType(item, Outlook.MailItem).Attachments.Count > 0 Then
+                        If TypeOf (item) Is Microsoft.Office.Interop.Outlook.MailItem AndAlso CType(item, Microsoft.Office.Interop.Outlook.MailItem).Attachments.Count > 0 Then
                             bHasAttachment = True
                             Exit For
                         End If
@@ -636,7 +636,7 @@ Namespace My.Component
         ''' viewType. The name is tested first, so the type is read only when the name matches.
         ''' Every mismatch restarts with message D.
         ''' </summary>
-        Friend Shared Function isCurrentViewActive(ByVal nameView As String, ByVal viewType As Outlook.OlViewType, ByVal folder As Outlook.MAPIFolder) As Client.Plugin.Base.AssignedUnit.ReadyState
+        Friend Shared Function isCurrentViewActive(ByVal nameView As String, ByVal viewType As Microsoft.Office.Interop.Outlook.OlViewType, ByVal folder As Microsoft.Office.Interop.Outlook.MAPIFolder) As Client.Plugin.Base.AssignedUnit.ReadyState
             Dim mb As New Client.Plugin.Base.V1.Forms.MessageBoxContent
 
             TraceHelp.DebutTrace("PreTest", "isCurrentViewActive")
@@ -771,7 +771,7 @@ Namespace My.Component
         ''' field at a time, and returns False at the first difference. Categories are compared only
         ''' when bCheckCategory is True.
         ''' </summary>
-        Friend Shared Function isCorrectContact(ByVal oContact As Outlook.ContactItem, Optional ByVal bCheckCategory As Boolean = False) As Boolean
+        Friend Shared Function isCorrectContact(ByVal oContact As Microsoft.Office.Interop.Outlook.ContactItem, Optional ByVal bCheckCategory As Boolean = False) As Boolean
             Dim sContactProperty As String = ""
             Dim sCategoryRef As String = ""
 
@@ -843,7 +843,7 @@ Namespace My.Component
         ''' getUserContactResolveName for contactName. An appointment with no recipients never
         ''' enters the loop and restarts.
         ''' </summary>
-        Friend Shared Function hasStillContactInAppointment(ByVal appointment As Outlook.AppointmentItem, ByVal contactName As String) As Client.Plugin.Base.AssignedUnit.ReadyState
+        Friend Shared Function hasStillContactInAppointment(ByVal appointment As Microsoft.Office.Interop.Outlook.AppointmentItem, ByVal contactName As String) As Client.Plugin.Base.AssignedUnit.ReadyState
             Dim mb As New Client.Plugin.Base.V1.Forms.MessageBoxContent
             Dim bHasContact As Boolean = False
             TraceHelp.DebutTrace("PreTest", "hasStillContactInAppointment")
@@ -891,7 +891,7 @@ Namespace My.Component
         ''' The caller looks the rule up. Only a Nothing rule fails, and the rule's settings are not
         ''' examined.
         ''' </summary>
-        Friend Shared Function hasRule(ByVal oRule As Outlook.Rule) As Client.Plugin.Base.AssignedUnit.ReadyState
+        Friend Shared Function hasRule(ByVal oRule As Microsoft.Office.Interop.Outlook.Rule) As Client.Plugin.Base.AssignedUnit.ReadyState
             Dim mb As New Client.Plugin.Base.V1.Forms.MessageBoxContent
             TraceHelp.DebutTrace("PreTest", "hasRule")
             Try
@@ -931,7 +931,7 @@ Namespace My.Component
         ''' exercise folder must hold exactly two items of any kind. Next, the mails idMail1 and
         ''' idMail2 must be in that folder. Last, idMailSent1 and idMailSent2 must be in Sent Items.
         ''' </summary>
-        Friend Shared Function is410Correctelements(ByVal idMail1 As String, ByVal idMail2 As String, ByVal idMailSent1 As String, ByVal idMailSent2 As String, ByVal jalralorFolder As Outlook.MAPIFolder) As Client.Plugin.Base.AssignedUnit.ReadyState
+        Friend Shared Function is410Correctelements(ByVal idMail1 As String, ByVal idMail2 As String, ByVal idMailSent1 As String, ByVal idMailSent2 As String, ByVal jalralorFolder As Microsoft.Office.Interop.Outlook.MAPIFolder) As Client.Plugin.Base.AssignedUnit.ReadyState
             Dim mb As New Client.Plugin.Base.V1.Forms.MessageBoxContent
 
             TraceHelp.DebutTrace("PreTest", "is410Correctelements")
@@ -991,8 +991,8 @@ Namespace My.Component
         ''' item of another type. Both throws happen inside the Try, so both leave oMail as Nothing
         ''' and the check fails instead of raising an error.
         ''' </summary>
-        Private Shared Function is410MailCorrect(ByVal idmail As String, ByVal folder As Outlook.MAPIFolder) As Boolean
-            Dim oMail As Outlook.MailItem = Nothing
+        Private Shared Function is410MailCorrect(ByVal idmail As String, ByVal folder As Microsoft.Office.Interop.Outlook.MAPIFolder) As Boolean
+            Dim oMail As Microsoft.Office.Interop.Outlook.MailItem = Nothing
             Try
                 oMail = ApplicationManager.Application.GetNamespace("MAPI").GetItemFromID(idmail)
             Catch ex As Exception
@@ -1002,11 +1002,11 @@ Namespace My.Component
             If oMail IsNot Nothing Then
                 ' Parent is typed Object and need not be a folder, so it is type-tested before its
                 ' FolderPath is read.
-                If TypeOf (oMail.Parent) Is Outlook.MAPIFolder Then
+                If TypeOf (oMail.Parent) Is Microsoft.Office.Interop.Outlook.MAPIFolder Then
                     ' Folders are compared by full path, ignoring case. A folder with the same
                     ' name elsewhere in the tree does not match, and neither does the item's own
                     ' name.
-                    If CType(oMail.Parent, Outlook.MAPIFolder).FolderPath.ToLower = folder.FolderPath.ToLower Then
+                    If CType(oMail.Parent, Microsoft.Office.Interop.Outlook.MAPIFolder).FolderPath.ToLower = folder.FolderPath.ToLower Then
                         Return True
                     Else
                         Return False
@@ -1024,7 +1024,7 @@ Namespace My.Component
         ''' </summary>
         Private Shared Function is410MailSentCorrect(ByVal idmail As String) As Boolean
             'Vérifie la présence du mail dans envoyé
-            Dim oMail As Outlook.MailItem = Nothing
+            Dim oMail As Microsoft.Office.Interop.Outlook.MailItem = Nothing
             Try
                 oMail = ApplicationManager.Application.GetNamespace("MAPI").GetItemFromID(idmail)
             Catch ex As Exception
@@ -1032,11 +1032,11 @@ Namespace My.Component
             End Try
 
             If oMail IsNot Nothing Then
-                If TypeOf (oMail.Parent) Is Outlook.MAPIFolder Then
+                If TypeOf (oMail.Parent) Is Microsoft.Office.Interop.Outlook.MAPIFolder Then
                     ' GetDefaultFolder is called on every check, so the path always reflects the
                     ' current default store.
-                    If CType(oMail.Parent, Outlook.MAPIFolder).FolderPath.ToLower = ApplicationManager.Application. _
-                        GetNamespace("MAPI").GetDefaultFolder(Outlook.OlDefaultFolders.olFolderSentMail).FolderPath.ToLower Then
+                    If CType(oMail.Parent, Microsoft.Office.Interop.Outlook.MAPIFolder).FolderPath.ToLower = ApplicationManager.Application. _
+                        GetNamespace("MAPI").GetDefaultFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderSentMail).FolderPath.ToLower Then
                         Return True
                     Else
                         Return False

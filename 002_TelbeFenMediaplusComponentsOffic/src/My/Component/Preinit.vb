@@ -117,7 +117,7 @@ Namespace My.Component
 
                 ' This must run before any method that reads Resources.AuResources. Every dialog
                 ' text, and the process name used in IsDialogBoxClosed, comes from it.
-                My.Resources.AuResources = resources
+                My.Component.Resources.AuResources = resources
                 Trace.TraceInformation("Retour : Ok")
 
 
@@ -262,9 +262,9 @@ Namespace My.Component
                 ' explorer so that the reads below always have a first explorer to work from. The
                 ' count saved next therefore includes this added window.
                 If ApplicationManager.Application.Explorers.Count = 0 Then
-                    Dim explorer As Outlook.Explorer = ApplicationManager.Application.Explorers.Add(ApplicationManager.Application.GetNamespace("MAPI").GetDefaultFolder(Outlook.OlDefaultFolders.olFolderInbox), Outlook.OlFolderDisplayMode.olFolderDisplayNormal)
+                    Dim explorer As Microsoft.Office.Interop.Outlook.Explorer = ApplicationManager.Application.Explorers.Add(ApplicationManager.Application.GetNamespace("MAPI").GetDefaultFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderInbox), Microsoft.Office.Interop.Outlook.OlFolderDisplayMode.olFolderDisplayNormal)
                     explorer.Display()
-                    explorer.WindowState = Outlook.OlWindowState.olMaximized
+                    explorer.WindowState = Microsoft.Office.Interop.Outlook.OlWindowState.olMaximized
                 End If
 
                 userParameters.countExplorers = ApplicationManager.Application.Explorers.Count
@@ -280,8 +280,8 @@ Namespace My.Component
 
                         ' The calendar test reads ActiveExplorer, not Explorers(1). When several
                         ' explorers are open, these may be different windows.
-                        If TypeOf ApplicationManager.Application.ActiveExplorer.CurrentFolder.CurrentView Is Outlook.CalendarView Then
-                            calendarDates = CType(CType(ApplicationManager.Application.ActiveExplorer.CurrentFolder.CurrentView, Outlook.CalendarView).DisplayedDates, Array)
+                        If TypeOf ApplicationManager.Application.ActiveExplorer.CurrentFolder.CurrentView Is Microsoft.Office.Interop.Outlook.CalendarView Then
+                            calendarDates = CType(CType(ApplicationManager.Application.ActiveExplorer.CurrentFolder.CurrentView, Microsoft.Office.Interop.Outlook.CalendarView).DisplayedDates, Array)
                             ' Only the first displayed date is kept. An empty array leaves the
                             ' saved date unchanged.
                             If calendarDates.Length > 0 Then userParameters.currentViewCalendarDate = calendarDates.GetValue(0)
@@ -420,7 +420,7 @@ Namespace My.Component
                 ' This ProgID is version-specific, so only an Outlook 2016 registration passes.
                 ' When the ProgID is not registered, GetTypeFromProgID returns Nothing and
                 ' delivery stops at once.
-                If Type.GetTypeFromProgID("Outlook.Application.16") Is Nothing Then
+                If ComRegistry.ClassRegistry.GetTypeFromProgID("Outlook.Application.16") Is Nothing Then
                     dialogBoxContent.Message = Resources.AuResources.GetStringValue("General_Message_E")
                     dialogBoxContent.Title = Resources.AuResources.GetStringValue("MessageBox_Title_Warning")
                     dialogBoxContent.Buttons = MessageBoxButtons.OK

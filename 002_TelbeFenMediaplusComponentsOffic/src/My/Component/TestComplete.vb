@@ -333,7 +333,7 @@ Namespace My.Component
                     Tools.TraceHelp.FinTrace("TestComplete", "CloseAllFilesInJalralorFolders", "ShowDialogAndCallTestComplete")
                     ' Unlike CloseFile, this returns ShowDialogAndCallTestComplete together with
                     ' the warning.
-                    Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndCallTestComplete, messageBoxContent)
+                    Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndExit, messageBoxContent)
 
                 End If
 

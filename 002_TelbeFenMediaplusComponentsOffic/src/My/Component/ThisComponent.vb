@@ -48,7 +48,7 @@ Namespace My.Component
                 'initialisation du ReturnValue avant de retourner un ReadyState
                 Tools.TraceHelp.FinTrace("InitComplete", "CommonTasks", "Ok")
                 'toujours par défaut true lors de l'initialisation
-                Dim returnValue As New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.isReady)
+                Dim returnValue As New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                 Return returnValue
             Catch ex As WindowsApplicationException
                 Tools.TraceHelp.FinTrace("InitComplete", "CommonTasks")
@@ -79,7 +79,7 @@ Namespace My.Component
                 'initialisation du ReturnValue avant de retourner un ReadyState
                 Tools.TraceHelp.FinTrace("InitComplete", "FinalTasks", "Ok")
                 'toujours par défaut true lors de l'initialisation
-                Dim returnValue As New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.isReady)
+                Dim returnValue As New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                 Return returnValue
             Catch ex As WindowsApplicationException
                 Tools.TraceHelp.FinTrace("InitComplete", "FinalTasks")
@@ -115,7 +115,7 @@ Namespace My.Component
                 'initialisation du ReturnValue avant de retourner un ReadyState
                 Tools.TraceHelp.FinTrace("Init", "CommonTasks", "Ok")
                 'toujours par défaut true lors de l'initialisation
-                Dim returnValue As New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.isReady)
+                Dim returnValue As New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                 Return returnValue
             Catch ex As WindowsApplicationException
                 Tools.TraceHelp.FinTrace("Init", "CommonTasks")

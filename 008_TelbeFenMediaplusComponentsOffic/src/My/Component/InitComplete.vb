@@ -19,7 +19,7 @@ Friend NotInheritable Class InitComplete
         TraceHelp.DebutTrace("InitComplete", "CommonTasks")
         Try
             TraceHelp.FinTrace("InitComplete", "CommonTasks", "Ok")
-            Return New ReadyState(ReadyState.EnuReadyState.Ready)
+            Return New ReadyState(ReadyState.EnuReadyState.Ok)
         Catch ex As WindowsApplicationException
             ' An exception that is already a WindowsApplicationException passes through unchanged,
             ' so its own error number is kept. Only other exceptions are wrapped below.
@@ -42,7 +42,7 @@ Friend NotInheritable Class InitComplete
         ' Same contract as CommonTasks, but with its own error number.
         Try
             TraceHelp.FinTrace("InitComplete", "FinalTasks", "Ok")
-            Return New ReadyState(ReadyState.EnuReadyState.Ready)
+            Return New ReadyState(ReadyState.EnuReadyState.Ok)
         Catch ex As WindowsApplicationException
             TraceHelp.FinTrace("InitComplete", "FinalTasks")
             Throw

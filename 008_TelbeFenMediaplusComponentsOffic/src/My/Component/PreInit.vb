@@ -98,7 +98,7 @@ Namespace My.Component
 
                 Trace.TraceInformation("Retour : Ok")
                 TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.Tools.TraceHelp.FinTrace("PreInit", "initAU")
-                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             Catch ex As WindowsApplicationException
                 TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.Tools.TraceHelp.FinTrace("PreInit", "initAU")
@@ -218,7 +218,7 @@ Namespace My.Component
                 'on vérifie que l'application Access XXX est présente sur le poste
                 '-----------------------------------------------------------------
 
-                If System.Type.GetTypeFromProgID("Access.Application.15") Is Nothing Then
+                If ComRegistry.ClassRegistry.GetTypeFromProgID("Access.Application.15") Is Nothing Then
 
                     ' The 2013 version is not registered through its versioned ProgID, so the step
                     ' stops and the user is shown General_Message_E.
@@ -258,7 +258,7 @@ Namespace My.Component
 
                 TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.Tools.TraceHelp.FinTrace("PreInit", "IsValidApplication", "Ok")
 
-                Return (New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready))
+                Return (New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok))
 
 
             Catch ex1 As WindowsApplicationException
@@ -314,7 +314,7 @@ Namespace My.Component
 
                 TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.Tools.TraceHelp.FinTrace("PreInit", "IsHtmlFileExist", "Ok")
 
-                Return (New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready))
+                Return (New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok))
 
             Catch ex As WindowsApplicationException
                 TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.Tools.TraceHelp.FinTrace("PreInit", "IsHtmlFileExist")

@@ -156,7 +156,7 @@ Namespace My.Component
         Friend Shared Function IsDatabaseOpened(ByVal dbName As String, ByVal paths As TelbeFen.Mediaplus.Components.Office.V2013.Access.Component.Paths) As g.AssignedUnit.ReadyState
             Const METHOD_NAME As String = "IsDatabaseOpened"
             Dim info As New MessageBoxContent()
-            Dim db As Access.Dao.Database = Nothing
+            Dim db As Microsoft.Office.Interop.Access.Dao.Database = Nothing
 
             TraceHelp.DebutTrace(CLASS_NAME, METHOD_NAME)
 
@@ -227,7 +227,7 @@ Namespace My.Component
         '''</remarks>
         Friend Shared Function IsInEditMode(Optional ByVal isSubForm As Boolean = False) As g.AssignedUnit.ReadyState
             Const METHOD_NAME As String = "IsInEditMode"
-            Dim form As Access.Form = Nothing
+            Dim form As Microsoft.Office.Interop.Access.Form = Nothing
             Dim info As New MessageBoxContent()
             Dim i As Integer
 
@@ -299,7 +299,7 @@ Namespace My.Component
         '''<summary>
         '''Check save mode on form
         '''</summary>
-        Friend Shared Function IsValidMode(ByVal ObjectName As String, ByVal eObjectType As Microsoft.Office.Interop.Access.AcObjectType) As g.AssignedUnit.ReadyState
+        Friend Shared Function IsValidMode(ByVal ObjectName As String, Optional ByVal eObjectType As Microsoft.Office.Interop.Access.AcObjectType = Microsoft.Office.Interop.Access.AcObjectType.acTable) As g.AssignedUnit.ReadyState
             Dim info As New MessageBoxContent()
             Const METHOD_NAME As String = "IsValidMode"
 
@@ -338,7 +338,7 @@ Namespace My.Component
         '''<summary>
         '''Check if an object exists in the database.
         '''</summary>
-        Friend Shared Function isObjectExist(ByVal ObjectName As String, ByVal eObjectType As Microsoft.Office.Interop.Access.AcObjectType) As g.AssignedUnit.ReadyState
+        Friend Shared Function isObjectExist(ByVal ObjectName As String, Optional ByVal eObjectType As Microsoft.Office.Interop.Access.AcObjectType = Microsoft.Office.Interop.Access.AcObjectType.acTable) As g.AssignedUnit.ReadyState
             Dim info As New MessageBoxContent()
             Dim common As New Tools.Common()
             Const METHOD_NAME As String = "isObjectExist"
@@ -348,7 +348,7 @@ Namespace My.Component
 
                 ' Nothing from getObjectInCurrentDb means the object is absent. The step then
                 ' restarts rather than waiting for the learner.
-                Dim o As Access.AccessObject = Tools.Common.getObjectInCurrentDb(ObjectName, eObjectType)
+                Dim o As Microsoft.Office.Interop.Access.AccessObject = Tools.Common.getObjectInCurrentDb(ObjectName, eObjectType)
 
                 If o Is Nothing Then
                     info.Message = Resources.AuResources.GetStringValue("General_Message_D")
@@ -385,7 +385,7 @@ Namespace My.Component
 
             TraceHelp.DebutTrace(CLASS_NAME, METHOD_NAME)
             Try
-                Dim o As Access.AccessObject = Tools.Common.getObjectInCurrentDb(ObjectName, eObjectType)
+                Dim o As Microsoft.Office.Interop.Access.AccessObject = Tools.Common.getObjectInCurrentDb(ObjectName, eObjectType)
                 ' State 0 from SysCmd means the object is not open, and only this value decides
                 ' the result. The message text is set only for tables, forms, reports and queries;
                 ' any other type gets the dialog without message text from here.
@@ -538,7 +538,7 @@ Namespace My.Component
             TraceHelp.DebutTrace(CLASS_NAME, METHOD_NAME)
             Try
 
-                Dim o As Access.AccessObject = Tools.Common.getObjectInCurrentDb(tableName, Microsoft.Office.Interop.Access.AcObjectType.acTable)
+                Dim o As Microsoft.Office.Interop.Access.AccessObject = Tools.Common.getObjectInCurrentDb(tableName, Microsoft.Office.Interop.Access.AcObjectType.acTable)
                 ' If the table does not exist, o is Nothing and this line throws. That surfaces as
                 ' the wrapped isTableViewOk error; isObjectExist gives a dialog for that case
                 ' instead.
@@ -580,7 +580,7 @@ Namespace My.Component
 
                 ' TableDefs(tableName) throws for an unknown table. That surfaces as the wrapped
                 ' IsValidPrimaryKey error, not as a dialog.
-                Dim tabledef As Access.Dao.TableDef = ApplicationManager.Application.CurrentDb.TableDefs(tableName)
+                Dim tabledef As Microsoft.Office.Interop.Access.Dao.TableDef = ApplicationManager.Application.CurrentDb.TableDefs(tableName)
                 ListOfPrimaryfields = common.getListOfPrimaryFields(tabledef)
                 ' Any difference between the current primary key fields and listinit restarts the
                 ' step.
@@ -622,7 +622,7 @@ Namespace My.Component
                 ' An unknown table name throws here and becomes the wrapped CountRecord error. For
                 ' a linked table DAO reports RecordCount as -1, so countRecords would have to be
                 ' -1 to pass. Any added or deleted record restarts the step.
-                Dim tblDef As Access.Dao.TableDef = ApplicationManager.Application.CurrentDb.TableDefs(tableName)
+                Dim tblDef As Microsoft.Office.Interop.Access.Dao.TableDef = ApplicationManager.Application.CurrentDb.TableDefs(tableName)
                 If tblDef.RecordCount <> countRecords Then
                     info.Message = Resources.AuResources.GetStringValue("General_Message_I")
                     info.Title = Resources.AuResources.GetStringValue("MessageBox_Title_Warning")
@@ -821,7 +821,7 @@ Namespace My.Component
         Friend Shared Function isControlExist(ByVal formName As String, ByVal controlName As String, ByVal eTypeControl As Microsoft.Office.Interop.Access.AcControlType) As g.AssignedUnit.ReadyState
             Dim info As New MessageBoxContent()
             Dim common As New Tools.Common()
-            Dim myControl As Access.Form = Nothing
+            Dim myControl As Microsoft.Office.Interop.Access.Form = Nothing
             Const METHOD_NAME As String = "isControlExist"
             Dim findControl As Boolean = False
 
@@ -874,7 +874,7 @@ Namespace My.Component
         '''</summary>
         Friend Shared Function isSectionFormExist(ByVal formName As String, ByVal indexSection As Microsoft.Office.Interop.Access.AcSection) As g.AssignedUnit.ReadyState
             Dim info As New MessageBoxContent()
-            Dim sectionForm As Access.Section = Nothing
+            Dim sectionForm As Microsoft.Office.Interop.Access.Section = Nothing
             Const METHOD_NAME As String = "isSectionFormExist"
 
             TraceHelp.DebutTrace(CLASS_NAME, METHOD_NAME)
@@ -926,7 +926,7 @@ Namespace My.Component
 
             Try
 
-                Dim q As Access.Dao.QueryDef = ApplicationManager.Application.CurrentDb.QueryDefs(queryName)
+                Dim q As Microsoft.Office.Interop.Access.Dao.QueryDef = ApplicationManager.Application.CurrentDb.QueryDefs(queryName)
 
                 ' This comparison is exact and case-sensitive, unlike the other checks here. The
                 ' expected text must equal QueryDef.SQL character for character, including letter
@@ -1054,7 +1054,7 @@ Namespace My.Component
             Try
 
                 ' An unknown query name throws here and becomes the wrapped TypeQueryOK error.
-                Dim q As Access.Dao.QueryDef = ApplicationManager.Application.CurrentDb.QueryDefs(queryName)
+                Dim q As Microsoft.Office.Interop.Access.Dao.QueryDef = ApplicationManager.Application.CurrentDb.QueryDefs(queryName)
                 ' A type mismatch waits for manual action instead of restarting, unlike the other
                 ' query checks.
                 If q.Type <> eQueryType Then
@@ -1212,7 +1212,7 @@ Namespace My.Component
         Friend Shared Function countSectionsReportOK(ByVal reportName As String, ByVal countInitSections As Integer) As g.AssignedUnit.ReadyState
             Dim info As New MessageBoxContent()
             Dim countSections As Integer = 0, i As Integer
-            Dim section As Access.Section
+            Dim section As Microsoft.Office.Interop.Access.Section
             Const METHOD_NAME As String = "countSectionsReportOK"
 
             TraceHelp.DebutTrace(CLASS_NAME, METHOD_NAME)
@@ -1265,7 +1265,7 @@ Namespace My.Component
         '''</summary>
         Friend Shared Function isSectionReportExist(ByVal reportName As String, ByVal indexSection As Microsoft.Office.Interop.Access.AcSection) As g.AssignedUnit.ReadyState
             Dim info As New MessageBoxContent()
-            Dim sectionReport As Access.Section = Nothing
+            Dim sectionReport As Microsoft.Office.Interop.Access.Section = Nothing
             Const METHOD_NAME As String = "isSectionReportExist"
 
             TraceHelp.DebutTrace(CLASS_NAME, METHOD_NAME)
@@ -1306,7 +1306,7 @@ Namespace My.Component
             Dim info As New MessageBoxContent()
             Dim common As New Tools.Common()
             Dim findControl As Boolean
-            Dim mySection As Access.Section = Nothing
+            Dim mySection As Microsoft.Office.Interop.Access.Section = Nothing
             Const METHOD_NAME As String = "isControlExist"
             findControl = False
 
@@ -1360,8 +1360,8 @@ Namespace My.Component
         Friend Shared Function TextLabelOK(ByVal reportName As String, ByVal indexSection As Integer, ByVal labelName As String, ByVal labelText As String) As g.AssignedUnit.ReadyState
             Dim info As New MessageBoxContent()
             Dim eTypeControl As Microsoft.Office.Interop.Access.AcControlType = Microsoft.Office.Interop.Access.AcControlType.acLabel
-            Dim myControl As Access.Section = Nothing
-            Dim myLabel As Access.Label = Nothing
+            Dim myControl As Microsoft.Office.Interop.Access.Section = Nothing
+            Dim myLabel As Microsoft.Office.Interop.Access.Label = Nothing
             Const METHOD_NAME As String = "TextLabelOK"
 
             Try
@@ -1409,9 +1409,9 @@ Namespace My.Component
         ''' no such object has focus. The catch turns that into Nothing, which IsInEditMode treats
         ''' as nothing to check.
         ''' </summary>
-        Private Shared Function getActiveObject() As Access.Form
+        Private Shared Function getActiveObject() As Microsoft.Office.Interop.Access.Form
             TraceHelp.DebutTrace(CLASS_NAME, "getActiveObject")
-            Dim frm As Access.Form
+            Dim frm As Microsoft.Office.Interop.Access.Form
 
             Try
 

@@ -19,7 +19,7 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2016.Outlook
         ''' <summary>
         ''' Records the last wait dialog started, so MessageBoxOnClosed can show the same one again.
         ''' </summary>
-        Private currentMode As WaitDialogManager.WaitDialogShowState = WaitDialogManager.WaitDialogShowState.NoDialog
+        Private currentMode As WaitDialogManager.WaitDialogShowState = WaitDialogManager.WaitDialogShowState.None
 
         Friend Structure ComponentOptions
             Public UseWaitDialog As Boolean
@@ -69,14 +69,14 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2016.Outlook
 #Region "Protexted members to manage component"
 
         Protected Overrides Sub SetFocusApplication()
-            My.Component.ApplicationManager.Activate(True)
+            AssignedUnits.My.Component.ApplicationManager.Activate(True)
         End Sub
 
         Protected Overrides Sub Dispose(ByVal disposing As Boolean)
             MyBase.Dispose(disposing)
             ' The application manager is disposed after the base class, whatever the value of
             ' disposing.
-            My.Component.ApplicationManager.Dispose()
+            AssignedUnits.My.Component.ApplicationManager.Dispose()
         End Sub
 
         Protected Overrides Sub HideApplication()
@@ -90,19 +90,19 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2016.Outlook
         Protected Overrides Function BeforeQuit(ByRef msgboxContent As MessageBoxContent) As Boolean
             Dim folderManager As New JalralorFolderManager()
             Dim commonTools As New AssignedUnits.Tools.Common()
-            Dim tmpApplicationState As My.Component.ApplicationManager.EnuApplicationSate = My.Component.ApplicationManager.IsApplicationAlive()
+            Dim tmpApplicationState As AssignedUnits.My.Component.ApplicationManager.EnuApplicationSate = AssignedUnits.My.Component.ApplicationManager.IsApplicationAlive()
 
             ' While the application is busy, quitting is refused. The ByRef message box content
             ' carries the warning, False cancels the quit, and the working folder is left as it
             ' is.
-            If tmpApplicationState = My.Component.ApplicationManager.EnuApplicationSate.IsBusy Then
+            If tmpApplicationState = AssignedUnits.My.Component.ApplicationManager.EnuApplicationSate.IsBusy Then
                 ' Inform the user about outlook state
                 msgboxContent = New MessageBoxContent
                 With msgboxContent
                     .Buttons = MessageBoxButtons.OK
                     .Icon = MessageBoxIcon.Exclamation
-                    .Message = My.Component.Resources.AuResources.GetStringValue("General_Message_AL")
-                    .Title = My.Component.Resources.AuResources.GetStringValue("MessageBox_Title_Warning")
+                    .Message = AssignedUnits.My.Component.Resources.AuResources.GetStringValue("General_Message_AL")
+                    .Title = AssignedUnits.My.Component.Resources.AuResources.GetStringValue("MessageBox_Title_Warning")
                 End With
                 ' Indique que le traitement doit etre annulé
                 BeforeQuit = False
@@ -140,7 +140,7 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2016.Outlook
             MyBase.MessageBoxOnShown(sender, e)
 
             ' Any wait dialog is closed while a message box is on screen.
-            My.Component.ApplicationManager.CloseWaitDialog(WaitDialogManager.WaitDialogShowState.Quit)
+            AssignedUnits.My.Component.ApplicationManager.CloseWaitDialog(WaitDialogManager.WaitDialogShowState.AfterQuitExercice)
         End Sub
 
         Protected Overrides Sub MessageBoxOnClosed(ByVal sender As Object, ByVal e As System.EventArgs)
@@ -151,13 +151,13 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2016.Outlook
                 ' matching Manage method; keep both places in step.
                 Select Case currentMode
                     Case WaitDialogManager.WaitDialogShowState.GoToNextAU
-                        My.Component.ApplicationManager.StartWaitDialog(WaitDialogManager.WaitDialogShowState.GoToNextAU, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 2000, 1000)
-                    Case WaitDialogManager.WaitDialogShowState.GoToStart
-                        My.Component.ApplicationManager.StartWaitDialog(WaitDialogManager.WaitDialogShowState.GoToStart, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 2000, 1000)
-                    Case WaitDialogManager.WaitDialogShowState.GotTest
-                        My.Component.ApplicationManager.StartWaitDialog(WaitDialogManager.WaitDialogShowState.GotTest, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 0, 1000)
-                    Case WaitDialogManager.WaitDialogShowState.GotTestComplete
-                        My.Component.ApplicationManager.StartWaitDialog(WaitDialogManager.WaitDialogShowState.GotTestComplete, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 0, 1000)
+                        AssignedUnits.My.Component.ApplicationManager.StartWaitDialog(WaitDialogManager.WaitDialogShowState.GoToNextAU, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 2000, 1000)
+                    Case WaitDialogManager.WaitDialogShowState.StartAgainExercice
+                        AssignedUnits.My.Component.ApplicationManager.StartWaitDialog(WaitDialogManager.WaitDialogShowState.StartAgainExercice, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 2000, 1000)
+                    Case WaitDialogManager.WaitDialogShowState.TestCurrentAU
+                        AssignedUnits.My.Component.ApplicationManager.StartWaitDialog(WaitDialogManager.WaitDialogShowState.TestCurrentAU, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 0, 1000)
+                    Case WaitDialogManager.WaitDialogShowState.TestCompleteCurrentAU
+                        AssignedUnits.My.Component.ApplicationManager.StartWaitDialog(WaitDialogManager.WaitDialogShowState.TestCompleteCurrentAU, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 0, 1000)
                 End Select
             End If
         End Sub
@@ -169,27 +169,27 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2016.Outlook
                 ' currentMode is set before the base step runs, so a message box shown during that
                 ' step can bring this dialog back.
                 currentMode = WaitDialogManager.WaitDialogShowState.GoToNextAU
-                My.Component.ApplicationManager.StartWaitDialog(WaitDialogManager.WaitDialogShowState.GoToNextAU, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 2000, 1000)
+                AssignedUnits.My.Component.ApplicationManager.StartWaitDialog(WaitDialogManager.WaitDialogShowState.GoToNextAU, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 2000, 1000)
             End If
 
             MyBase.ManageGoToNextAU()
 
             ' This close runs even when UseWaitDialog is False and no dialog was started.
-            My.Component.ApplicationManager.CloseWaitDialog(WaitDialogManager.WaitDialogShowState.GoToNextAU)
+            AssignedUnits.My.Component.ApplicationManager.CloseWaitDialog(WaitDialogManager.WaitDialogShowState.GoToNextAU)
         End Sub
 
         Protected Overrides Function ManageTestCurrentAU() As Boolean
 
             ' Affichage du mode d'attente
             If pioOptions.UseWaitDialog Then
-                currentMode = WaitDialogManager.WaitDialogShowState.GotTest
-                My.Component.ApplicationManager.StartWaitDialog(WaitDialogManager.WaitDialogShowState.GotTest, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 0, 1000)
+                currentMode = WaitDialogManager.WaitDialogShowState.TestCurrentAU
+                AssignedUnits.My.Component.ApplicationManager.StartWaitDialog(WaitDialogManager.WaitDialogShowState.TestCurrentAU, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 0, 1000)
             End If
 
 
             ' The result is kept so the dialog is closed before it is returned.
             Dim result As Boolean = MyBase.ManageTestCurrentAU()
-            My.Component.ApplicationManager.CloseWaitDialog(WaitDialogManager.WaitDialogShowState.GotTest)
+            AssignedUnits.My.Component.ApplicationManager.CloseWaitDialog(WaitDialogManager.WaitDialogShowState.TestCurrentAU)
 
             Return result
         End Function
@@ -198,13 +198,13 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2016.Outlook
 
             ' Affichage du mode d'attente
             If pioOptions.UseWaitDialog Then
-                currentMode = WaitDialogManager.WaitDialogShowState.GotTestComplete
-                My.Component.ApplicationManager.StartWaitDialog(WaitDialogManager.WaitDialogShowState.GotTestComplete, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 0, 1000)
+                currentMode = WaitDialogManager.WaitDialogShowState.TestCompleteCurrentAU
+                AssignedUnits.My.Component.ApplicationManager.StartWaitDialog(WaitDialogManager.WaitDialogShowState.TestCompleteCurrentAU, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 0, 1000)
             End If
 
 
             Dim result As Boolean = MyBase.ManageTestCompleteCurrentAU()
-            My.Component.ApplicationManager.CloseWaitDialog(WaitDialogManager.WaitDialogShowState.GotTestComplete)
+            AssignedUnits.My.Component.ApplicationManager.CloseWaitDialog(WaitDialogManager.WaitDialogShowState.TestCompleteCurrentAU)
 
             Return result
         End Function
@@ -213,20 +213,20 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2016.Outlook
 
             ' Affichage du mode d'attente
             If pioOptions.UseWaitDialog Then
-                currentMode = WaitDialogManager.WaitDialogShowState.GoToStart
-                My.Component.ApplicationManager.StartWaitDialog(WaitDialogManager.WaitDialogShowState.GoToStart, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 2000, 1000)
+                currentMode = WaitDialogManager.WaitDialogShowState.StartAgainExercice
+                AssignedUnits.My.Component.ApplicationManager.StartWaitDialog(WaitDialogManager.WaitDialogShowState.StartAgainExercice, Resources.GetStringValue("Var_Wait_Title"), Resources.GetStringValue("Var_Wait_Caption"), 2000, 1000)
             End If
 
 
             MyBase.FormsManagerOnStartAgain()
-            My.Component.ApplicationManager.CloseWaitDialog(WaitDialogManager.WaitDialogShowState.GoToStart)
+            AssignedUnits.My.Component.ApplicationManager.CloseWaitDialog(WaitDialogManager.WaitDialogShowState.StartAgainExercice)
         End Sub
 
         Protected Overrides Sub FormsManagerOnQuit()
             MyBase.FormsManagerOnQuit()
             ' After the base quit handling, any wait dialog left open is closed with the Quit
             ' state.
-            My.Component.ApplicationManager.CloseWaitDialog(WaitDialogManager.WaitDialogShowState.Quit)
+            AssignedUnits.My.Component.ApplicationManager.CloseWaitDialog(WaitDialogManager.WaitDialogShowState.AfterQuitExercice)
         End Sub
 
 #End Region
@@ -236,7 +236,7 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2016.Outlook
         Private Sub ThrowException(ByVal SerializedException As String) Handles MyBase.ExceptionThrown
 
             ' When the base class raises an exception, any open wait dialog is closed.
-            My.Component.ApplicationManager.CloseWaitDialog(WaitDialogManager.WaitDialogShowState.Quit)
+            AssignedUnits.My.Component.ApplicationManager.CloseWaitDialog(WaitDialogManager.WaitDialogShowState.AfterQuitExercice)
 
         End Sub
 

@@ -9,7 +9,7 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2016.Outlook.Component
 
         Public ReadOnly Property Workingfolder() As String
             Get
-                Return IO.Path.Combine(PersonalFolder, My.Component.Resources.AuResources.GetStringValue("JalralorExercise_Folder"))
+                Return IO.Path.Combine(PersonalFolder, AssignedUnits.My.Component.Resources.AuResources.GetStringValue("JalralorExercise_Folder"))
             End Get
         End Property
         Public ReadOnly Property TemplateFolder() As String
@@ -17,8 +17,8 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2016.Outlook.Component
                 ' The check is a case-insensitive substring match anywhere in the path. For
                 ' example, "C:\X" with folder name "Templates" gives "C:\X\Templates", and a path
                 ' already containing it is returned unchanged.
-                If templateRegistry.TemplatePath().ToLower().IndexOf(My.Component.Resources.AuResources.GetStringValue("Templates_Folder").ToLower) = -1 Then
-                    Return IO.Path.Combine(templateRegistry.TemplatePath(), My.Component.Resources.AuResources.GetStringValue("Templates_Folder"))
+                If templateRegistry.TemplatePath().ToLower().IndexOf(AssignedUnits.My.Component.Resources.AuResources.GetStringValue("Templates_Folder").ToLower) = -1 Then
+                    Return IO.Path.Combine(templateRegistry.TemplatePath(), AssignedUnits.My.Component.Resources.AuResources.GetStringValue("Templates_Folder"))
                 Else
                     Return templateRegistry.TemplatePath()
                 End If

@@ -29,7 +29,7 @@ Public Class Paths
     ''' </summary>
     ''' <param name="resourceFileName">Nom d'un fichier parmi les resources</param>
     ''' <returns>Chemin d'acces d'un fichier </returns>
-    Default Public ReadOnly Property WorkingFile(ByVal resourceFileName As String) As String
+    Default Public ReadOnly Property Item(ByVal resourceFileName As String) As String
         Get
             ' Not normalised, unlike WorkingFolder. An absolute resource value replaces the folder
             ' entirely.
@@ -80,6 +80,18 @@ Public Class Paths
         Else
             Return path.Replace("%20", " ")
         End If
+    End Function
+
+    ''' <summary>
+    ''' Retire le préfixe que Item met devant la valeur d'une ressource (le dossier de travail) :
+    ''' une adresse web revient telle que les ressources l'écrivent, le dossier de travail lui-même
+    ''' donne "". Un chemin hors du dossier de travail revient tel quel.
+    ''' </summary>
+    Public Function removeURLPrefix(ByVal inputPath As String) As String
+        If inputPath.StartsWith(Me.WorkingFolder, StringComparison.OrdinalIgnoreCase) Then
+            Return inputPath.Substring(Me.WorkingFolder.Length).TrimStart(sysIO.Path.DirectorySeparatorChar, sysIO.Path.AltDirectorySeparatorChar)
+        End If
+        Return inputPath
     End Function
 
     ''' <summary>

@@ -1,0 +1,196 @@
+' Part 008 (Access 2013), started as the example host starts it (tests/Shared/ComponentRun.vb): the
+' component's Manager drives the assigned units; the tests act as the learner on the running Access
+' stand-in (ApplicationClass.Running) or on the HTML container's variables. The machine has Access 2013
+' installed (OFFICE_VERSION 15.0); a practice database is an SQLite file (stubs/Office/Access/Dao.vb).
+Imports Microsoft.Win32
+Imports Mono.Data.Sqlite
+Imports Microsoft.Office.Interop.Access
+Imports TelbeFen.Mediaplus.Client.Plugin.Base.V1.Forms
+
+Public Class AccessTests
+    Implements IDisposable
+
+    Private Const DatabaseName As String = "JALRALOR_Test1.accdb"
+    Private Const ExerciseFolder As String = "JALRALOR Exercise"
+    Private ReadOnly run As New ComponentRun()
+    Private ReadOnly installedOffice As String = Environment.GetEnvironmentVariable("OFFICE_VERSION")
+
+    Public Sub New()
+        Environment.SetEnvironmentVariable("OFFICE_VERSION", "15.0")
+        Registry.CurrentUser.DeleteSubKeyTree("Software\Microsoft\Office\15.0", False)
+        ' Access 2013 has run once for the user: its first-run key is there.
+        Registry.CurrentUser.CreateSubKey("Software\Microsoft\Office\15.0\Access").Close()
+        run.SetStrings("Component", "General_Message_AL", "Access est occupé", "MessageBox_Title_Warning", "Attention",
+                       "Html_WellDone_AnimComp", "Bravo !", "Html_Response_A_AnimComp", "Pas encore")
+        run.SetStrings("AU1x6101", "File_SourceName_1", DatabaseName, "File_DestinationName_1", DatabaseName,
+                       "JalralorExercise_Folder", ExerciseFolder, "HtmlWellDone", "Bien joué",
+                       "Html_Response_A", "Ouvrez la base", "Html_Response_B", "Ce n'est pas la bonne base",
+                       "Html_Response_C", "Il manque des tables", "General_Message_AK", "Enregistrez votre saisie",
+                       "General_Message_E", "Access 2013 n'est pas installé", "General_Message_H", "Access n'a jamais été lancé",
+                       "MessageBox_Title_Warning", "Attention")
+        ' The practice database: 15 tables, a form, and its catalog (a system table, the 16th).
+        Using connection As New SqliteConnection("Data Source=" & Path.Combine(run.SourceFolder, DatabaseName) & ";Version=3")
+            connection.Open()
+            For i As Integer = 1 To 15
+                Execute(connection, "CREATE TABLE T" & i & " (Id COUNTER PRIMARY KEY, Nom TEXT(50))")
+            Next
+            ' Its catalog lists its form (Type 2, acForm).
+            Execute(connection, "CREATE TABLE MSysObjects (Type INTEGER, Name TEXT, DateCreate TEXT, DateUpdate TEXT, Definition TEXT, Flags INTEGER)")
+            Execute(connection, "INSERT INTO MSysObjects (Type, Name, Definition) VALUES (2, 'F_Saisie', '<Form RecordSource=""T1"" />')")
+        End Using
+    End Sub
+
+    Private Shared Sub Execute(ByVal connection As SqliteConnection, ByVal sql As String)
+        Using command As New SqliteCommand(sql, connection)
+            command.ExecuteNonQuery()
+        End Using
+    End Sub
+
+    Private Function Start(ByVal ParamArray ids As String()) As TelbeFen.Mediaplus.Client.Plugin.Base.V1.Component.Manager
+        Return run.Start(GetType(TelbeFen.Mediaplus.Components.Office.V2013.Access.Manager).Assembly, ids, "UseWait", "False")
+    End Function
+
+    ''' <summary>The Access the component runs, as the learner sees it.</summary>
+    Private Shared ReadOnly Property Access As ApplicationClass
+        Get
+            Return ApplicationClass.Running.Last()
+        End Get
+    End Property
+
+    Private ReadOnly Property WorkingDatabase As String
+        Get
+            Return Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.Personal), ExerciseFolder, DatabaseName)
+        End Get
+    End Property
+
+    ''' <summary>What the learner leaves in Access: the exercise's database open, as it opens it.</summary>
+    Private Function OpenWorkingDatabase() As ApplicationClass
+        Access.OpenCurrentDatabase(WorkingDatabase)
+        Return Access
+    End Function
+
+    <Fact>
+    Public Sub InteractiveAU_ScoresTheWorkingCopyTheLearnerOpens()
+        Dim manager = Start("1x6101")
+        Assert.True(manager.TestCurrentAU(), run.Output.ToString())
+        Assert.Equal(0, run.LastResult.Score)
+        Assert.Equal("Ouvrez la base", run.LastResult.Message)
+
+        manager.StartAgain()
+        OpenWorkingDatabase()
+        Assert.True(manager.TestCurrentAU(), run.Output.ToString())
+        Assert.Equal(100, run.LastResult.Score)
+        Assert.Equal("Bien joué", run.LastResult.Message)
+        ' TestComplete closed Access and emptied the exercise folder.
+        Assert.Empty(ApplicationClass.Running)
+        Assert.False(File.Exists(WorkingDatabase))
+    End Sub
+
+    <Fact>
+    Public Sub HtmlAU_ScoresTheAnimationsVariable()
+        run.SetStrings("AU1x688001", "Var_AnimComp_Reference", "anim", "HtmlContainer_FileName", "index.html", "Title", "Animation")
+        Directory.CreateDirectory(Path.Combine(run.AnimationFolder, "anim"))
+        File.WriteAllText(Path.Combine(run.AnimationFolder, "anim", "index.html"), "<html></html>")
+        Dim manager = Start("1x688001")
+        Assert.True(manager.TestCurrentAU(), run.Output.ToString())
+        Assert.Equal(0, run.LastResult.Score)
+        Assert.Equal("Pas encore", run.LastResult.Message)
+
+        manager.StartAgain()
+        HtmlContainerManager.Open.InvokeMember("flash", "SetVariable", "Bravo", "true")
+        Assert.True(manager.TestCurrentAU(), run.Output.ToString())
+        Assert.Equal(100, run.LastResult.Score)
+        Assert.Equal("Bravo !", run.LastResult.Message)
+    End Sub
+
+    <Fact>
+    Public Sub Navigation_QuitIsRefusedWhileAccessIsBusy()
+        Dim manager = Start("1x6101", "1x6101")
+        ' The learner has a dialog form open: Access is busy.
+        OpenWorkingDatabase().DoCmd.OpenForm("F_Saisie", WindowMode:=AcWindowMode.acDialog)
+        Assert.False(manager.Quit())
+        Assert.Contains("Message [Attention] Access est occupé", run.Output.ToString())
+
+        Access.DoCmd.Close(AcObjectType.acForm, "F_Saisie")
+        manager.StartAgain()
+        Assert.True(File.Exists(WorkingDatabase), run.Output.ToString())
+        manager.GoToNextAU()
+        ' Started three times: at the start, again, and as the next assigned unit.
+        Assert.Equal(3, run.Output.ToString().Split({"AU 1x6101 InitComplete: Ok"}, StringSplitOptions.None).Length - 1)
+        Assert.True(manager.Quit())
+        Assert.Empty(ApplicationClass.Running)
+    End Sub
+
+    <Fact>
+    Public Sub PreInit_StopsWhenAccess2013IsNotInstalled()
+        ComRegistry.ClassRegistry.Unregistered.Add("Access.Application.15")
+        Try
+            Start("1x6101")
+        Finally
+            ComRegistry.ClassRegistry.Unregistered.Remove("Access.Application.15")
+        End Try
+        Assert.Contains("PreInit: ShowDialogAndImmediateExit", run.Output.ToString())
+        Assert.Contains("Message [Attention] Access 2013 n'est pas installé", run.Output.ToString())
+        Assert.Empty(ApplicationClass.Running)
+    End Sub
+
+    <Fact>
+    Public Sub PreInit_StopsWhenAccessHasNeverRun()
+        Registry.CurrentUser.DeleteSubKeyTree("Software\Microsoft\Office\15.0\Access")
+        Start("1x6101")
+        Assert.Contains("PreInit: ShowDialogAndImmediateExit", run.Output.ToString())
+        Assert.Contains("Message [Attention] Access n'a jamais été lancé", run.Output.ToString())
+        Assert.Empty(ApplicationClass.Running)
+    End Sub
+
+    <Fact>
+    Public Sub PhaseError_IsWrappedWithThePhasesNumber()
+        File.Delete(Path.Combine(run.SourceFolder, DatabaseName))
+        Start("1x6101")
+        ' AU1x6101_Init_Error
+        Assert.Contains("[44511169]", run.Output.ToString())
+        Assert.DoesNotContain("InitComplete", run.Output.ToString())
+    End Sub
+
+    <Fact>
+    Public Sub TestComplete_RestoresTheScreenTipsPreInitSaved()
+        Using key As RegistryKey = Registry.CurrentUser.CreateSubKey("Software\Microsoft\Office\15.0\Common\Toolbars")
+            key.SetValue("ScreenTipScheme", 2, RegistryValueKind.DWord)
+        End Using
+        Dim manager = Start("1x6101")
+        Assert.Equal(0, Registry.GetValue("HKEY_CURRENT_USER\Software\Microsoft\Office\15.0\Common\Toolbars", "ScreenTipScheme", Nothing))
+        OpenWorkingDatabase()
+        manager.TestCurrentAU()
+        Assert.Equal(2, Registry.GetValue("HKEY_CURRENT_USER\Software\Microsoft\Office\15.0\Common\Toolbars", "ScreenTipScheme", Nothing))
+    End Sub
+
+    <Fact>
+    Public Sub PreTest_RefusesARecordBeingEdited()
+        Dim manager = Start("1x6101")
+        OpenWorkingDatabase().DoCmd.OpenForm("F_Saisie")
+        Access.Forms("F_Saisie").Dirty = True
+        Assert.False(manager.TestCurrentAU())
+        Assert.Contains("PreTest: ShowDialogAndWaitForManualAction", run.Output.ToString())
+        Assert.Contains("Message [Attention] Enregistrez votre saisie", run.Output.ToString())
+        Assert.Null(run.LastResult)
+    End Sub
+
+    <Fact>
+    Public Sub Paths_TheDatabaseMustBeTheExercisesCopy()
+        Dim manager = Start("1x6101")
+        ' The learner opens the practice file itself, not the copy in the exercise folder.
+        Access.OpenCurrentDatabase(Path.Combine(run.SourceFolder, DatabaseName))
+        manager.TestCurrentAU()
+        Assert.Equal(0, run.LastResult.Score)
+        Assert.Equal("Ce n'est pas la bonne base", run.LastResult.Message)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        run.Dispose()
+        For Each left As ApplicationClass In ApplicationClass.Running
+            left.Quit()
+        Next
+        Environment.SetEnvironmentVariable("OFFICE_VERSION", installedOffice)
+    End Sub
+
+End Class

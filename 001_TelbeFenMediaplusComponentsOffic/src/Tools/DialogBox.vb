@@ -286,7 +286,10 @@ Namespace Tools
                 Return True
             End If
         End Function
-        Sub closeExcludeDialogBox(ByVal ParentHandle As IntPtr)
+        ''' <summary>
+        ''' Ferme les boîtes de dialogue exclues ; True quand au moins une a été fermée.
+        ''' </summary>
+        Function closeExcludeDialogBox(ByVal ParentHandle As IntPtr) As Boolean
             Dim childsWindows As List(Of IntPtr) = GetChildWindows(ParentHandle).FindAll(AddressOf modalWindow)
             If Not childsWindows Is Nothing Then
                 Dim sListModaulDialogs() As String = My.Component.Resources.AuResources.GetStringValue("var_dialogboxnames").Split(";")
@@ -305,8 +308,10 @@ Namespace Tools
                 Dim childsWindowsCloseExclude As List(Of IntPtr) = childsWindows.FindAll(AddressOf findExcludeDialogBox)
 
                 childsWindowsCloseExclude.ForEach(AddressOf closeWindow)
+                Return childsWindowsCloseExclude.Count > 0
             End If
-        End Sub
+            Return False
+        End Function
 
         Private Function findExcludeDialogBox(ByVal handle As IntPtr) As Boolean
 
@@ -526,7 +531,8 @@ Namespace Tools
         Function getHwndWindow(ByVal windowName As String, _
                                ByVal isModalWindow As Boolean, _
                                Optional ByVal parentHandle As Integer = 0, _
-                               Optional ByVal findExactTitle As Boolean = False) As IntPtr
+                               Optional ByVal findExactTitle As Boolean = False, _
+                               Optional ByVal windowClass As String = "") As IntPtr
             '
             'La fonction permettant de retourner le handle de la dialog box ;
             'Si le parentHandle est renseigné , c'est pour chercher le handle dans l'indentifiant de tous les process actifs.
@@ -574,6 +580,10 @@ Namespace Tools
                 'du GetText de WindowName car il se peut que le titre de la fenetre a des espaces supplémentaires.                         
                 '
                 titleWindow = windowName.Trim
+                ' Une classe donnée ne garde que les fenêtres de cette classe
+                If windowClass <> "" Then
+                    childsHandle = childsHandle.FindAll(Function(h) getWindowClassName(h).ToLower() = windowClass.ToLower())
+                End If
                 If Not findExactTitle Then
                     ' Find returns IntPtr.Zero when no window matches.
                     Return childsHandle.Find(AddressOf findTitleWindow)
@@ -674,6 +684,13 @@ Namespace Tools
 
         Public Function showHwndWindow(ByVal lptr As IntPtr, ByVal eState As enuWindowShowStyle) As Boolean
             Return ShowWindow(lptr, eState)
+        End Function
+
+        ''' <summary>
+        ''' Handle de la fenêtre du bureau, racine des recherches de fenêtres
+        ''' </summary>
+        Public Function desktopWindow() As IntPtr
+            Return GetDesktopWindow()
         End Function
 
         Public Function getForegroundHwnd() As IntPtr

@@ -120,7 +120,7 @@ Friend Class AU4x6104
             ' The installation check runs first. A non-Ready state is returned as it is, and
             ' no user settings are saved.
             PreInitResult = My.Component.PreInit.IsValidApplication(resources)
-            If PreInitResult.ReadyState() <> ReadyState.EnuReadyState.Ready Then
+            If PreInitResult.ReadyState() <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return PreInitResult
             End If
@@ -180,13 +180,13 @@ Friend Class AU4x6104
             copyFolderInfos.SourceFolder = Paths.SourceFilePath
             copyFolderInfos.DestinationFolder = Paths(Resources)
 
-            copyFileInfos = New FileInfos(CType(resources, ResourceManager).GetStringValue("File_SourceName_1"), CType(resources, ResourceManager).GetStringValue("File_DestinationName_1"))
+            copyFileInfos = New FileInfos(CType(resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_SourceName_1"), CType(resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
             copyFolderInfos.FileInfosList.Add(copyFileInfos)
             FileSystem.FileCopy(copyFolderInfos)
 
             ' Opens the copy through the resource key File_DestinationName_1. PreTest finds
             ' the workbook again through the same key, so both places must use one key.
-            wb = My.Component.ApplicationManager.Application.Workbooks.Open(Paths.WorkingFile(Resources, CType(resources, ResourceManager).GetStringValue("File_DestinationName_1")))
+            wb = My.Component.ApplicationManager.Application.Workbooks.Open(Paths.WorkingFile(Resources, CType(resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1")))
             wb.Activate()
 
             If wb IsNot Nothing Then My.Component.ApplicationManager.Application.ActiveWindow.WindowState = O.Excel.XlWindowState.xlMaximized
@@ -315,7 +315,7 @@ Friend Class AU4x6104
         Try
 
             pret = My.Component.PreTest.CommonTasks(resources)
-            If pret.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If pret.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 'Trace
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return pret
@@ -326,15 +326,15 @@ Friend Class AU4x6104
 
             'L'application est-elle en mode edition ?
             pret = My.Component.PreTest.IsInEditMode(resources)
-            If pret.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If pret.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 'Trace
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return pret
             End If
 
             'Recupère l'objet workbook avec WorkingFile physique, nom dans le resx
-            pret = My.Component.PreTest.GetWorkBook(resources, workbook, Paths.WorkingFile(resources, CType(resources, ResourceManager).GetStringValue("File_DestinationName_1")), Paths)
-            If pret.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            pret = My.Component.PreTest.GetWorkBook(resources, workbook, Paths.WorkingFile(resources, CType(resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1")), Paths)
+            If pret.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 'Trace
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return pret
@@ -342,8 +342,8 @@ Friend Class AU4x6104
 
 
             'Le WorkingFile est-il ouvert et visible ?
-            pret = My.Component.PreTest.IsWorkBookHide(resources, CType(resources, ResourceManager).GetStringValue("File_DestinationName_1"))
-            If pret.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            pret = My.Component.PreTest.IsWorkBookHide(resources, CType(resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            If pret.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 'Trace
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return pret
@@ -351,7 +351,7 @@ Friend Class AU4x6104
 
             'Le worksheet est dans le workbook ?
             pret = My.Component.PreTest.IsWorkBookActive(resources, workbook)
-            If pret.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If pret.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 'Trace
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return pret
@@ -361,7 +361,7 @@ Friend Class AU4x6104
             pret = My.Component.PreTest.IsSheetNumberOK(resources, workbook, Me.workbookManager.SheetsCount)
             ' The count and names compared here were recorded in InitComplete, when the copy
             ' was first opened.
-            If pret.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If pret.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 'Trace
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return pret
@@ -369,7 +369,7 @@ Friend Class AU4x6104
 
             'Test nom des feuilles
             pret = My.Component.PreTest.IsSheetsNameOK(resources, workbook, Me.workbookManager.SheetsNames)
-            If pret.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If pret.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 'Trace
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return pret
@@ -378,16 +378,16 @@ Friend Class AU4x6104
             'La feuille active a pour index => premier dans la collection
             pret = My.Component.PreTest.IsSheetActive(resources, CType(workbook.Sheets(1), O.Excel.Worksheet))
             ' Index 1 is the first sheet in tab order, the same sheet that Test grades.
-            If pret.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If pret.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 'Trace
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return pret
             End If
 
             'Les différents commentaires sont corrects (contenu et emplacement)
-            pret = My.Component.PreTest.IsCommentOK(CType(resources, ResourceManager), workbook, Me.workbookManager.CommentCells)
+            pret = My.Component.PreTest.IsCommentOK(CType(resources, Client.Plugin.Base.V1.ResourceManager), workbook, Me.workbookManager.CommentCells)
             ' Uses the cell list built in InitComplete.
-            If pret.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If pret.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 'Trace
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return pret
@@ -453,28 +453,28 @@ Friend Class AU4x6104
                 ' set Score to 0 and its message. Checks run in the order C3, A11, E4, B10 and
                 ' stop at the first failure, so the learner gets one message. A11 expects the
                 ' resource Var_ValueA11, E4 expects "%", and B10 expects "1326".
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             'Contrôle du contenu de la cellule A11 
-            If Not CheckCellContent(result, worksheet, "A11", CType(resources, ResourceManager).GetStringValue("Var_ValueA11"), response) Then
+            If Not CheckCellContent(result, worksheet, "A11", CType(resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_ValueA11"), response) Then
                 'Trace
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "CheckCellContent A11")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             'Contrôle du contenu de la cellule E4
             If Not CheckCellContent(result, worksheet, "E4", "%", response) Then
                 'Trace
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "CheckCellContent E4")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             'Contrôle du contenu de la cellule B10
             If Not CheckCellContent(result, worksheet, "B10", "1326", response) Then
                 'Trace
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "CheckCellContent B10")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             'Bonne réponse
@@ -500,7 +500,7 @@ Friend Class AU4x6104
         'Trace
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
 
-        Return New ReadyState(ReadyState.EnuReadyState.Ready)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -541,7 +541,7 @@ Friend Class AU4x6104
             If common.IsXLCVErr(c3Cell) Then
 
                 result.Score = 0
-                result.Message = CType(resources, ResourceManager).GetStringValue("Html_Response_H").Replace("#1", "C3")
+                result.Message = CType(resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_H").Replace("#1", "C3")
 
                 'Trace
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "CheckC3Content", "False - Html_Response_H")
@@ -555,7 +555,7 @@ Friend Class AU4x6104
                 ' Reached when C3 is empty (Value is Nothing) or holds something Excel did not
                 ' store as a date, such as text or a plain number.
                 result.Score = 0
-                result.Message = CType(resources, ResourceManager).GetStringValue("Html_Response_A")
+                result.Message = CType(resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_A")
 
                 'Trace
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "CheckC3Content", "False - Html_Response_A")
@@ -572,7 +572,7 @@ Friend Class AU4x6104
             If c3Cell.Value.ToString <> testCell.Value.ToString Or Not c3Cell.NumberFormatLocal.Equals(testCell.NumberFormatLocal) Then
 
                 result.Score = 0
-                result.Message = CType(resources, ResourceManager).GetStringValue("Html_Response_B")
+                result.Message = CType(resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_B")
 
                 'Trace
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "CheckC3Content", "False - Html_Response_B")
@@ -633,13 +633,13 @@ Friend Class AU4x6104
             Select Case cellRef
 
                 Case "A11"
-                    response = CType(resources, ResourceManager).GetStringValue("Html_Response_C")
+                    response = CType(resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_C")
 
                 Case "E4"
-                    response = CType(resources, ResourceManager).GetStringValue("Html_Response_D")
+                    response = CType(resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_D")
 
                 Case "B10"
-                    response = CType(resources, ResourceManager).GetStringValue("Html_Response_E")
+                    response = CType(resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_E")
 
             End Select
 
@@ -660,7 +660,7 @@ Friend Class AU4x6104
             If common.IsXLCVErr(cell) Then
 
                 ' Replaces the default with message H, naming the cell.
-                response = CType(resources, ResourceManager).GetStringValue("Html_Response_H").Replace("#1", cellRef)
+                response = CType(resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_H").Replace("#1", cellRef)
 
                 result.Score = 0
                 result.Message = response
@@ -678,7 +678,7 @@ Friend Class AU4x6104
                 ' Catches an answer that is right except for surrounding spaces. For example,
                 ' " 1326 " trimmed equals "1326", but untrimmed it does not, so message F is
                 ' used.
-                response = CType(resources, ResourceManager).GetStringValue("Html_Response_F").Replace("#1", cellRef)
+                response = CType(resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_F").Replace("#1", cellRef)
 
                 result.Score = 0
                 result.Message = response
@@ -701,7 +701,7 @@ Friend Class AU4x6104
                 ' yet its Value text is "1326.4", so message G is used.
                 If cell.Text.ToString.ToLower.Contains(cellValue.ToLower) And cell.Value.ToString.ToLower <> cellValue.ToLower Then
 
-                    response = CType(resources, ResourceManager).GetStringValue("Html_Response_G").Replace("#1", cellRef)
+                    response = CType(resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_G").Replace("#1", cellRef)
 
                     result.Score = 0
                     result.Message = response
@@ -776,14 +776,14 @@ Friend Class AU4x6104
 
             'Réalise les tâches communes à la majorité des unités
             outputVariable = My.Component.TestComplete.CommonTasks(resources)
-            If outputVariable.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If outputVariable.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' Only a Failed state triggers closing the files in the folders before
                 ' returning. If that close is itself not Ready, its state is returned instead
                 ' of the original one. Other non-Ready states return with files left open.
-                If outputVariable.ReadyState = ReadyState.EnuReadyState.Failed Then
+                If outputVariable.ReadyState = ReadyState.EnuReadyState.Ko Then
                     'En cas d'échec, ferme tous les fichiers dans JALRALOR_Fichiers
                     Dim closeResult As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(resources), Paths.TemplateFolder(resources), resources)
-                    If closeResult.ReadyState <> ReadyState.EnuReadyState.Ready Then
+                    If closeResult.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         'Trace
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return closeResult
@@ -801,7 +801,7 @@ Friend Class AU4x6104
             outputVariable = My.Component.PreTest.IsInEditMode(resources)
             ' Checked before any file is closed. A non-Ready state here returns with the
             ' working file still open.
-            If outputVariable.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If outputVariable.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 'Trace
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return outputVariable
@@ -812,7 +812,7 @@ Friend Class AU4x6104
 
             'Ferme les fichiers autres que le WorkingFile dans JALRALOR_Sources
             outputVariable = My.Component.TestComplete.CloseOtherFiles(resources)
-            If outputVariable.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If outputVariable.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 'Trace
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return outputVariable
@@ -825,7 +825,7 @@ Friend Class AU4x6104
             outputVariable = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(resources), Paths.TemplateFolder(resources), resources)
             ' User settings are restored only after the working file and the other files are
             ' closed, and before the final folder cleanup.
-            If outputVariable.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If outputVariable.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 'Trace
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return outputVariable

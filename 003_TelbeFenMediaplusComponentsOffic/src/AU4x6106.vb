@@ -119,7 +119,7 @@ Friend Class AU4x6106
             pInitResult = My.Component.PreInit.IsValidApplication(Me.Resources)
             ' An invalid application ends PreInit here, before CommonTasks runs and before the
             ' user parameters are saved.
-            If pInitResult.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If pInitResult.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return pInitResult
             End If
@@ -345,7 +345,7 @@ Friend Class AU4x6106
             ' The checks run in this order, and the first non-Ready result is returned at
             ' once. A later check therefore never runs on a state an earlier one rejected.
             pTestResult = My.Component.PreTest.CommonTasks(Me.Resources)
-            If Not pTestResult.ReadyState = ReadyState.EnuReadyState.Ready Then
+            If Not pTestResult.ReadyState = ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return pTestResult
             End If
@@ -354,28 +354,28 @@ Friend Class AU4x6106
             My.Component.ApplicationManager.Activate()
 
             pTestResult = My.Component.PreTest.IsInEditMode(Me.Resources)
-            If pTestResult.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If pTestResult.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return pTestResult
             End If
 
             'Récupération du classeur courant.
             pTestResult = My.Component.PreTest.GetWorkBook(Me.Resources, oWorkingFile, Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Me.Paths)
-            If pTestResult.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If pTestResult.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return pTestResult
             End If
 
             '#Parameters : Vérifie si l'Utilisateur a manipulé la feuille classeur.
             pTestResult = My.Component.PreTest.IsWorkBookHide(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1"))
-            If pTestResult.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If pTestResult.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return pTestResult
             End If
 
             '#Parameters : Vérifie si l'Utilisateur a manipulé la feuille classeur.
             pTestResult = My.Component.PreTest.IsWorkBookActive(Me.Resources, oWorkingFile)
-            If pTestResult.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If pTestResult.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return pTestResult
             End If
@@ -383,21 +383,21 @@ Friend Class AU4x6106
             ''#Vérifier que le nombre de feuilles est toujours correct.
             pTestResult = My.Component.PreTest.IsSheetNumberOK(Me.Resources, oWorkingFile, workbookManager.SheetsCount)
             ' Compares against the sheet count recorded in InitComplete.
-            If pTestResult.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If pTestResult.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return pTestResult
             End If
 
             '#Vérifier que toutes les feuilles ont les noms attendus.
             pTestResult = My.Component.PreTest.IsSheetsNameOK(Me.Resources, oWorkingFile, workbookManager.SheetsNames)
-            If pTestResult.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If pTestResult.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return pTestResult
             End If
 
             '#Parameters : Vérifie si les commentaires sont présents.
             pTestResult = My.Component.PreTest.IsCommentOK(Me.Resources, oWorkingFile, workbookManager.CommentCells)
-            If pTestResult.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If pTestResult.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return pTestResult
             End If
@@ -406,7 +406,7 @@ Friend Class AU4x6106
             pTestResult = ModifiedWorkbook(Me.Resources)
             ' Unlike the checks above, this one inspects Excel's undo history through UI
             ' Automation rather than the workbook itself.
-            If pTestResult.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If pTestResult.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return pTestResult
             End If
@@ -457,7 +457,7 @@ Friend Class AU4x6106
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_A")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_A")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             Else
                 result.Score = 100
                 result.Message = Me.Resources.HtmlWellDone
@@ -476,7 +476,7 @@ Friend Class AU4x6106
 
         TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
 
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -496,15 +496,15 @@ Friend Class AU4x6106
             Dim oTestResult As ReadyState
 
             oTestResult = My.Component.TestComplete.CommonTasks(Me.Resources)
-            If oTestResult.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If oTestResult.ReadyState <> ReadyState.EnuReadyState.Ok Then
 
                 ' Only a NotReady result leads to closing the lesson files. If that closing
                 ' fails, its result replaces the original one; any other state is returned as
                 ' is.
-                If oTestResult.ReadyState = ReadyState.EnuReadyState.NotReady Then
+                If oTestResult.ReadyState = ReadyState.EnuReadyState.Ko Then
                     Dim oTestResult2 As AssignedUnit.ReadyState
                     oTestResult2 = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-                    If oTestResult2.ReadyState <> ReadyState.EnuReadyState.Ready Then
+                    If oTestResult2.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return oTestResult2
                     End If
@@ -517,7 +517,7 @@ Friend Class AU4x6106
             ' Edit mode is checked again here, and a non-Ready result returns before any file
             ' is closed.
             oTestResult = My.Component.PreTest.IsInEditMode(Me.Resources)
-            If oTestResult.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If oTestResult.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return oTestResult
             End If
@@ -526,7 +526,7 @@ Friend Class AU4x6106
             My.Component.TestComplete.CloseWorkingFile(Me.Resources, 1, True)
 
             oTestResult = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If oTestResult.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If oTestResult.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return oTestResult
             End If
@@ -538,7 +538,7 @@ Friend Class AU4x6106
 
             ' Ferme tous les fichiers ouverts dans C:\Jalralor\Jalralor - et C:\Jalralor\Template - sauf le fichier passé en paramètres.
             oTestResult = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-            If oTestResult.ReadyState <> ReadyState.EnuReadyState.Ready Then
+            If oTestResult.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return oTestResult
             End If
@@ -662,7 +662,7 @@ Friend Class AU4x6106
                     If (Not undoBtn.Current.HelpText.Contains(ResourceManager.GetQatCantUndo(My.Component.ApplicationManager.GetUILanguage))) And (Not undoBtn.Current.HelpText.Contains(ResourceManager.GetQatLastAction(My.Component.ApplicationManager.GetUILanguage))) Then
                         'Le Bouton undo ne contient pas le texte "Annuler impossible" ou "dernière action [ ]"
                         'il ne peut plus être undo
-                        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.CriticalError, oMessageBoxContent)
+                        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ko, oMessageBoxContent)
                     End If
                 End If
             End If
@@ -704,13 +704,13 @@ Friend Class AU4x6106
                 ' Example: 2 listed actions return CriticalError, and 0 returns Ready.
                 If (pListRedoItems.Count > 1) Then
                     TraceHelp.FinTrace(Me.GetType().ToString(), "ModifiedWorkbook", "ShowDialogAndStartAgain")
-                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.CriticalError, oMessageBoxContent)
+                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ko, oMessageBoxContent)
                 ElseIf (pListRedoItems.Count = 1) Then
                     'on test si c'est la dernière opération
                     If (sLastUndo <> ResourceManager.GetQatLastAction(My.Component.ApplicationManager.GetUILanguage)) Then
                         TraceHelp.FinTrace(Me.GetType().ToString(), "ModifiedWorkbook", "ShowDialogAndStartAgain")
                         'Si ce n'est pas la dernière opération, on envois le message
-                        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.CriticalError, oMessageBoxContent)
+                        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ko, oMessageBoxContent)
                     End If
                 End If
 
@@ -720,7 +720,7 @@ Friend Class AU4x6106
             ' because an element along the ribbon path was not found.
             TraceHelp.FinTrace(Me.GetType().ToString(), "ModifiedWorkbook", "Ok")
 
-            oResult = New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+            oResult = New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             Return oResult
 
         Catch ex As WindowsApplicationException

@@ -8,7 +8,7 @@ Imports Microsoft.Office.Interop.Excel
 ''' TestComplete. State passes between phases only through objUserParameters and objWorkbookManager.
 ''' </summary>
 Friend Class AU4x6107
-    Inherits TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnitModel
+    Inherits AssignedUnitModel
 
     'Variables Assigned Unit
     Private objUserParameters As Tools.UserParameters
@@ -65,7 +65,7 @@ Friend Class AU4x6107
             Dim enuReadyState = My.Component.PreInit.IsValidApplication(Resources)
 
             ' An early return here skips SaveUserParameters, so objUserParameters stays unset.
-            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.eReady Then
+            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return enuReadyState
@@ -114,7 +114,7 @@ Friend Class AU4x6107
         Try
             alfInfos1 = New Client.Plugin.Base.Component.FolderInfos
             alfInfos1.SourceFolder = Paths.SourceFilePath
-            alfInfos1.DestinationFolder = Paths.WorkingFilePath(Resources)
+            alfInfos1.DestinationFolder = Paths.WorkingFolder(Resources)
             aifInfos = New Client.Plugin.Base.Component.FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
             alfInfos1.FileInfosList.Add(aifInfos)
             ' The learner works on a copy in the working folder, and the source file is left
@@ -133,7 +133,7 @@ Friend Class AU4x6107
                 My.Component.ApplicationManager.Application.ActiveWindow.WindowState = XlWindowState.xlMaximized
             End If
 
-            My.Component.Init.FinalTasks(Paths.WorkingFilePath(Resources))
+            My.Component.Init.FinalTasks(Paths.WorkingFolder(Resources))
 
         Catch exJalralorBase As WindowsApplicationException
 
@@ -256,7 +256,7 @@ Friend Class AU4x6107
             Dim enuReadyState = My.Component.PreTest.CommonTasks(Resources)
             ' Every check returns the first non-ready state it meets. Later checks are skipped,
             ' and MyBase.PreTest is only reached when all of them pass.
-            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.eReady Then
+            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return enuReadyState
@@ -266,7 +266,7 @@ Friend Class AU4x6107
             My.Component.ApplicationManager.Activate()
 
             enuReadyState = My.Component.PreTest.IsInEditMode(Resources)
-            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.eReady Then
+            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return enuReadyState
@@ -274,7 +274,7 @@ Friend Class AU4x6107
 
             'Get the Workbook
             enuReadyState = My.Component.PreTest.GetWorkBook(Resources, objWorkbook, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.eReady Then
+            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return enuReadyState
@@ -283,7 +283,7 @@ Friend Class AU4x6107
 
             'Is the workbook hide ?
             enuReadyState = My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
-            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.eReady Then
+            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return enuReadyState
@@ -292,7 +292,7 @@ Friend Class AU4x6107
 
             'Is the workbook active ?
             enuReadyState = My.Component.PreTest.IsWorkBookActive(Resources, objWorkbook)
-            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.eReady Then
+            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return enuReadyState
@@ -300,7 +300,7 @@ Friend Class AU4x6107
 
             'Le nombre de classeur(s) envoyé est-il correcte?
             enuReadyState = My.Component.PreTest.IsSheetNumberOK(Resources, objWorkbook, objWorkbookManager.SheetsCount)
-            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.eReady Then
+            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return enuReadyState
@@ -308,7 +308,7 @@ Friend Class AU4x6107
 
             'Les nom des worksheets envoyés sont-ils correctes?
             enuReadyState = My.Component.PreTest.IsSheetsNameOK(Resources, objWorkbook, objWorkbookManager.SheetsNames)
-            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.eReady Then
+            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return enuReadyState
@@ -319,7 +319,7 @@ Friend Class AU4x6107
             'La Feuille active est la Feuil1?
             enuReadyState = My.Component.PreTest.IsSheetActive(Resources, objWorkbook.Sheets(1))
 
-            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.eReady Then
+            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return enuReadyState
@@ -329,14 +329,14 @@ Friend Class AU4x6107
             'Vérification des cellules avec texte de la Feuil1
             'on vérifie les cellules à éditer: avec du texte
             enuReadyState = My.Component.PreTest.HasModifiedCells(Resources, objWorkbook.Sheets(1), objWorkbookManager.CellsReferenceText, My.Component.PreTest.ValueType.TEXT)
-            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.eReady Then
+            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return enuReadyState
             End If
 
             'Commentaire PIVOT TABLES
             enuReadyState = My.Component.PreTest.IsCommentOK(Resources, objWorkbook, objWorkbookManager.CommentCells)
-            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.eReady Then
+            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return enuReadyState
             End If
@@ -393,7 +393,7 @@ Friend Class AU4x6107
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
                 ' A failed answer still returns eReady. The failure is carried by Score and
                 ' Message, not by the ready state.
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.eReady)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             End If
 
@@ -422,7 +422,7 @@ Friend Class AU4x6107
 
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "OK")
 
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.eReady)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As Client.Plugin.Base.AssignedUnit.ReadyState
@@ -431,14 +431,14 @@ Friend Class AU4x6107
 
         Try
             Dim enuReadyState = My.Component.TestComplete.CommonTasks(Resources)
-            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.eReady Then
+            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' Only a warning triggers closing the files in the working and template folders
                 ' before returning. Any other non-ready state is returned with no cleanup.
-                If enuReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.eWarning Then
+                If enuReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
 
-                    Dim enuReadyStateClosingAllFiles = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFilePath(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If enuReadyStateClosingAllFiles.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.eReady Then
+                    Dim enuReadyStateClosingAllFiles = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
+                    If enuReadyStateClosingAllFiles.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return enuReadyStateClosingAllFiles
@@ -455,7 +455,7 @@ Friend Class AU4x6107
             'is IsInEditMode ?
             enuReadyState = My.Component.PreTest.IsInEditMode(Resources)
             ' While a cell is being edited, the steps below are not run.
-            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.eReady Then
+            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return enuReadyState
@@ -465,7 +465,7 @@ Friend Class AU4x6107
             My.Component.TestComplete.CloseWorkingFile(Resources, 1, True)
 
             enuReadyState = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.eReady Then
+            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return enuReadyState
             End If
@@ -474,8 +474,8 @@ Friend Class AU4x6107
             My.Component.TestComplete.RestoreUserParameters(objUserParameters)
 
             'Closing Template Files Opened in the application folders
-            enuReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFilePath(Resources), Paths.TemplateFolder(Resources), Resources)
-            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.eReady Then
+            enuReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
+            If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return enuReadyState

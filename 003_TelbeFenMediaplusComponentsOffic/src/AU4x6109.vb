@@ -67,7 +67,7 @@ Friend Class AU4x6109
 
             'Vérifie si l'application spécifié dans le fichier de langue est bien celle ouverte au démarrage du plugin
             udtReadyState = My.Component.PreInit.IsValidApplication(Resources)
-            If (udtReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK) Then
+            If (udtReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 ' Every exit path calls FinTrace once, pairing it with the DebutTrace at the
                 ' start of the method.
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
@@ -120,7 +120,7 @@ Friend Class AU4x6109
             'Affectation des chemin de fichier source
             udtFolderInfos.SourceFolder = Paths.SourceFilePath
             'Affectation du chemin de destination
-            udtFolderInfos.DestinationFolder = Paths.DestinationFolder(Resources)
+            udtFolderInfos.DestinationFolder = Paths.WorkingFolder(Resources)
             ' The key "File_DestinationName_1" names the copied file. PreTest uses the same
             ' key to find and check the workbook, so all uses must stay in step.
             udtFileInfos = New FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
@@ -135,7 +135,7 @@ Friend Class AU4x6109
             End If
             ' FinalTasks runs only after the copy and the open succeeded. Any failure before
             ' it goes to the Catch blocks.
-            My.Component.Init.FinalTasks(Paths.DestinationFolder(Resources))
+            My.Component.Init.FinalTasks(Paths.WorkingFolder(Resources))
         Catch exApp As WindowsApplicationException
             'Permet aux exceptions contenant des traces d'être émises sans traitement supplémentaire.
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
@@ -223,7 +223,7 @@ Friend Class AU4x6109
             udtReadyState = My.Component.PreTest.CommonTasks(Resources)
             ' Each check returns the first non-OK state, so the learner is told of one problem
             ' at a time, in this order.
-            If (udtReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK) Then
+            If (udtReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return udtReadyState
             End If
@@ -232,7 +232,7 @@ Friend Class AU4x6109
             ' The edit-mode check runs after Activate, so it sees the application in the
             ' foreground.
             udtReadyState = My.Component.PreTest.IsInEditMode(Resources)
-            If (udtReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK) Then
+            If (udtReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return udtReadyState
             End If
@@ -240,13 +240,13 @@ Friend Class AU4x6109
             udtReadyState = My.Component.PreTest.GetWorkBook(Resources, wrkBook, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
             ' GetWorkBook fills wrkBook by reference. The checks below use it only after this
             ' one has returned OK.
-            If (udtReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK) Then
+            If (udtReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return udtReadyState
             End If
             'Vérifie que le classeur recherché ne soit pas masqué
             udtReadyState = My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
-            If (udtReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK) Then
+            If (udtReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return udtReadyState
             End If
@@ -254,35 +254,35 @@ Friend Class AU4x6109
             udtReadyState = My.Component.PreTest.IsWorkBookActive(Resources, wrkBook)
             ' Test grades ActiveWorkbook rather than the wrkBook found here, so this check is
             ' what ties the graded workbook to the working file.
-            If (udtReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK) Then
+            If (udtReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return udtReadyState
             End If
 
             'Test si le classeur possède le bon nombre de feuilles
             udtReadyState = My.Component.PreTest.IsSheetNumberOK(Resources, wrkBook, workbookManager.SheetsCount)
-            If (udtReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK) Then
+            If (udtReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return udtReadyState
             End If
 
             'Test si chaque Nom des feuilles sont OK
             udtReadyState = My.Component.PreTest.IsSheetsNameOK(Resources, wrkBook, workbookManager.SheetsNames)
-            If (udtReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK) Then
+            If (udtReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return udtReadyState
             End If
 
             ' Test reads A13 from Sheets(1), so the first sheet has to be the active one.
             udtReadyState = My.Component.PreTest.IsSheetActive(Resources, wrkBook.Sheets(1))
-            If (udtReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK) Then
+            If (udtReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return udtReadyState
             End If
 
             'Test si les commentaires se trouvent dans des cellules non fusionnées
             udtReadyState = My.Component.PreTest.IsCommentOK(Resources, wrkBook, workbookManager.CommentCells)
-            If (udtReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK) Then
+            If (udtReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return udtReadyState
             End If
@@ -331,14 +331,14 @@ Friend Class AU4x6109
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK)
+                Return New ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             ''Teste si la cellule Contient du texte
             If wrkRange.Value() Is Nothing Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_A")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return New ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK)
+                Return New ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ''Teste si la valeur de la cellule est différente
@@ -353,7 +353,7 @@ Friend Class AU4x6109
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_C").Replace("#1", wrkRange.Value().ToString)
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK)
+                Return New ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             result.Score = 100
@@ -377,7 +377,7 @@ Friend Class AU4x6109
             utfCommon = Nothing
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New ReadyState(AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK)
+        Return New ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As AssignedUnit.ReadyState
@@ -388,14 +388,14 @@ Friend Class AU4x6109
 
             'Tâches communes
             udtReadyState = My.Component.TestComplete.CommonTasks(Resources)
-            If (udtReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK) Then
+            If (udtReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 'Dans le cas des annonces d'erreurs bloquantes 
-                If (udtReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.ReadyStateQuit) Then
+                If (udtReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko) Then
                     ' On a Quit state, the files in the destination and template folders are
                     ' closed before the Quit state is returned. If that closing fails, its own
                     ' state is returned instead.
-                    udtAU101RS = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.DestinationFolder(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If (udtAU101RS.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK) Then
+                    udtAU101RS = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
+                    If (udtAU101RS.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return udtAU101RS
                     End If
@@ -406,7 +406,7 @@ Friend Class AU4x6109
 
             'Ferme les classeurs Exel dans le cas ou il est en mode édition
             udtReadyState = My.Component.PreTest.IsInEditMode(Resources)
-            If (udtReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK) Then
+            If (udtReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return udtReadyState
             End If
@@ -418,7 +418,7 @@ Friend Class AU4x6109
             udtReadyState = My.Component.TestComplete.CloseOtherFiles(Resources)
             ' Any early return here or above skips RestoreUserParameters, so the settings
             ' saved in PreInit are restored only when every earlier step returned OK.
-            If (udtReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK) Then
+            If (udtReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return udtReadyState
             End If
@@ -427,10 +427,10 @@ Friend Class AU4x6109
             My.Component.TestComplete.RestoreUserParameters(userParameters)
 
             ' Ferme les fichiers non fermés 
-            udtReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.DestinationFolder(Resources), Paths.TemplateFolder(Resources), Resources)
+            udtReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
             ' This last sweep runs after the settings are restored and catches files still
             ' open in the destination or template folders.
-            If (udtReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ReadyStateOK) Then
+            If (udtReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return udtReadyState
             End If

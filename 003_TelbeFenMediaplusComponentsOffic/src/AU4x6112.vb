@@ -64,7 +64,7 @@ Friend Class AU4x6112
 
             ' Any non-OK state is returned as is, so user parameters are not saved in that
             ' case.
-            If udtResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.readyOK Then
+            If udtResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return udtResult
             End If
@@ -217,7 +217,7 @@ Friend Class AU4x6112
             udtReadyState = My.Component.PreTest.CommonTasks(Resources)
             ' Each check returns the first non-OK state and skips the rest. The learner hears
             ' of one problem at a time, and the checks after it never run.
-            If udtReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.readyOK Then
+            If udtReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return udtReadyState
             End If
@@ -227,7 +227,7 @@ Friend Class AU4x6112
 
             'check that the application is in edit mode 
             udtReadyState = My.Component.PreTest.IsInEditMode(Resources)
-            If udtReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.readyOK Then
+            If udtReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return udtReadyState
             End If
@@ -236,48 +236,48 @@ Friend Class AU4x6112
             udtReadyState = My.Component.PreTest.GetWorkBook(Resources, workbook, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
             ' The checks below use workbook, which is Nothing before this call and is not
             ' assigned anywhere else in this method.
-            If udtReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.readyOK Then
+            If udtReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return udtReadyState
             End If
 
             'Check that the workbook is not visible
             udtReadyState = My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
-            If udtReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.readyOK Then
+            If udtReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return udtReadyState
             End If
 
             'Check that the workbook is active
             udtReadyState = My.Component.PreTest.IsWorkBookActive(Resources, workbook)
-            If udtReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.readyOK Then
+            If udtReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return udtReadyState
             End If
 
             'Check the sheets number
             udtReadyState = My.Component.PreTest.IsSheetNumberOK(Resources, workbook, workbookManager.SheetsCount)
-            If udtReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.readyOK Then
+            If udtReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return udtReadyState
             End If
 
             'Check the sheets names
             udtReadyState = My.Component.PreTest.IsSheetsNameOK(Resources, workbook, workbookManager.SheetsNames)
-            If udtReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.readyOK Then
+            If udtReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return udtReadyState
             End If
 
             'Comment
             udtReadyState = My.Component.PreTest.IsSheetActive(Resources, workbook.Sheets(1))
-            If udtReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.readyOK Then
+            If udtReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return udtReadyState
             End If
 
             udtReadyState = My.Component.PreTest.IsCommentOK(Resources, workbook, workbookManager.CommentCells)
-            If udtReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.readyOK Then
+            If udtReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return udtReadyState
             End If
@@ -285,7 +285,7 @@ Friend Class AU4x6112
             'cell is empty
             udtReadyState = My.Component.PreTest.IsEmptyCell(Resources, workbook.Sheets(1), _
                             New String() {"B5"})
-            If udtReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.readyOK Then
+            If udtReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return udtReadyState
             End If
@@ -293,7 +293,7 @@ Friend Class AU4x6112
             'cellules type
             udtReadyState = My.Component.PreTest.TypeCellsOk(Resources, workbook.Sheets(1), _
                                 New String() {"B5", "D5"}, "Double", False)
-            If udtReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.readyOK Then
+            If udtReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return udtReadyState
             End If
@@ -301,7 +301,7 @@ Friend Class AU4x6112
             'value in cells
             udtReadyState = My.Component.PreTest.valueZeroInCells(Resources, workbook.Sheets(1), _
                                     New String() {"B5"})
-            If udtReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.readyOK Then
+            If udtReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return udtReadyState
             End If
@@ -309,7 +309,7 @@ Friend Class AU4x6112
             'Cell must not be empty
             udtReadyState = My.Component.PreTest.IsValidCell(Resources, workbook.Sheets(1), _
                                     New String() {"B5", "D5"})
-            If udtReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.readyOK Then
+            If udtReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return udtReadyState
             End If
@@ -362,7 +362,7 @@ Friend Class AU4x6112
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.readyOK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'Control presence of formula
@@ -370,7 +370,7 @@ Friend Class AU4x6112
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_A")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.readyOK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             If Not CBool(ErrorCell.HasFormula) Then
@@ -379,7 +379,7 @@ Friend Class AU4x6112
                 ' constant lands in this branch with its value shown in the message.
                 result.Message = Resources.GetStringValue("Html_Response_B").Replace("#1", ErrorCell.Value.ToString)
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.readyOK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'Control formula
@@ -387,7 +387,7 @@ Friend Class AU4x6112
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.readyOK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Upper-casing makes "=d5/b5" and "=D5/B5" compare equal.
@@ -404,7 +404,7 @@ Friend Class AU4x6112
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_D")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.readyOK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'Formatting
@@ -412,7 +412,7 @@ Friend Class AU4x6112
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_E")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_E")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.readyOK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'TraceSuccess
@@ -438,7 +438,7 @@ Friend Class AU4x6112
             commonTools = Nothing
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.readyOK)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 #End Region 'Test
 
@@ -451,13 +451,13 @@ Friend Class AU4x6112
         Try
             'Common tasks
             udtReadyState = My.Component.TestComplete.CommonTasks(Resources)
-            If udtReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.readyOK Then
+            If udtReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only notReady triggers closing the training-folder files before returning.
                 ' Any other non-OK state is returned straight away.
-                If udtReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.notReady Then
+                If udtReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     'Close all documents in the training folders
                     Dim closeState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.readyOK Then
+                    If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return closeState
                     End If
@@ -469,7 +469,7 @@ Friend Class AU4x6112
 
             'check that the application is in edit mode 
             udtReadyState = My.Component.PreTest.IsInEditMode(Resources)
-            If udtReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.readyOK Then
+            If udtReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return udtReadyState
             End If
@@ -479,7 +479,7 @@ Friend Class AU4x6112
 
             'Close training folders
             udtReadyState = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If udtReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.readyOK Then
+            If udtReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return udtReadyState
             End If
@@ -489,7 +489,7 @@ Friend Class AU4x6112
 
             'Close all documents in tutorial folder
             udtReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-            If udtReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.readyOK Then
+            If udtReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return udtReadyState
             End If

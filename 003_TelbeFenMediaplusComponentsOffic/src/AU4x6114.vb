@@ -145,7 +145,7 @@ Friend Class AU4x6114
 
             udtFolderInfos = New TelbeFen.Mediaplus.Client.Plugin.Base.Component.FolderInfos
             udtFolderInfos.SourceFolder = Me.Paths.SourceFilePath
-            udtFolderInfos.DestinationFolder = Me.Paths.DestinationFilePath(Me.Resources)
+            udtFolderInfos.DestinationFolder = Me.Paths.WorkingFolder(Me.Resources)
 
             udtFileInfos = New TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileInfos(Me.Resources.GetStringValue("File_SourceName_1"), _
                                                      Me.Resources.GetStringValue("File_DestinationName_1"))
@@ -162,7 +162,7 @@ Friend Class AU4x6114
                 My.Component.ApplicationManager.Application.ActiveWindow.WindowState = ExcelInterop.XlWindowState.xlMaximized
             End If
 
-            My.Component.Init.FinalTasks(Paths.DestinationFilePath(Resources))
+            My.Component.Init.FinalTasks(Paths.WorkingFolder(Resources))
 
         Catch waEx As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
@@ -524,7 +524,7 @@ Friend Class AU4x6114
                 ' other non-Ok state returns with the files left open.
                 If udtState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
 
-                    Dim udtStateClose As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.DestinationFilePath(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+                    Dim udtStateClose As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
 
                     If Not udtStateClose.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
@@ -566,7 +566,7 @@ Friend Class AU4x6114
 
             ' -------------------------------------------------------------------'
             ' CloseAllFiles Excel In AU
-            udtState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.DestinationFilePath(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+            udtState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
 
             ' The working file is closed first, then the other workbooks, then the user
             ' parameters saved in PreInit are restored. Files in the unit's folders are closed

@@ -138,7 +138,7 @@ Friend Class AU4x6116
             folderInfos = New Client.Plugin.Base.Component.FolderInfos
             folderInfos.SourceFolder = Paths.SourceFilePath
 
-            folderInfos.DestinationFolder = Paths.TemporaryFolder(Resources)
+            folderInfos.DestinationFolder = Paths.WorkingFolder(Resources)
 
             fileInfos = New Client.Plugin.Base.Component.FileInfos(CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_SourceName_1"), CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
 
@@ -158,7 +158,7 @@ Friend Class AU4x6116
                 My.Component.ApplicationManager.Application.ActiveWindow.WindowState = XlWindowState.xlMaximized
             End If
 
-            My.Component.Init.FinalTasks(Paths.TemporaryFolder(Resources))
+            My.Component.Init.FinalTasks(Paths.WorkingFolder(Resources))
 
         Catch ex As TelbeFen.Common.Exceptions.WindowsApplicationException
             Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "Init")
@@ -584,7 +584,7 @@ Friend Class AU4x6116
                 ' that closing fails, its state is returned instead of the Ko. Any other non-Ok
                 ' state is returned without closing anything.
                 If state.ReadyState = ReadyState.EnuReadyState.Ko Then
-                    Dim result As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.TemporaryFolder(Resources), Me.Paths.TemplateFolder(Resources), Me.Resources)
+                    Dim result As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Resources), Me.Paths.TemplateFolder(Resources), Me.Resources)
                     If Not result.ReadyState = ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                         Return result
@@ -616,7 +616,7 @@ Friend Class AU4x6116
             My.Component.TestComplete.RestoreUserParameters(userParameters)
 
             'Fermeture des fichiers restés ouverts dans le dossier activité de l'ULP
-            state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.TemporaryFolder(Resources), Me.Paths.TemplateFolder(Resources), Me.Resources)
+            state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Resources), Me.Paths.TemplateFolder(Resources), Me.Resources)
             If Not state.ReadyState = ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return state

@@ -103,7 +103,7 @@ Public Overrides Function Init() As Client.Plugin.Base.AssignedUnit.ReadyState
         'pré-remplissage du dossier DOCUSER
         objFolders = New Client.Plugin.Base.Component.FolderInfos()
         objFolders.SourceFolder = Paths.SourceFilePath
-        objFolders.DestinationFolder = Paths.DestinationFilePath(Resources)
+        objFolders.DestinationFolder = Paths.WorkingFolder(Resources)
 
         objFiles = New Client.Plugin.Base.Component.FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
         objFolders.FileInfosList.Add(objFiles)
@@ -122,7 +122,7 @@ Public Overrides Function Init() As Client.Plugin.Base.AssignedUnit.ReadyState
         End If
 
         'Appel des tâches finales du composant Init : Mise en attente, sélection de cellule, remise des paramétres standard 
-        My.Component.Init.FinalTasks(Me.Paths.DestinationFilePath(Resources))
+        My.Component.Init.FinalTasks(Me.Paths.WorkingFolder(Resources))
 
     Catch ex1 As WindowsApplicationException
         TraceHelp.FinTrace(Me.GetType.ToString, "Init")
@@ -376,7 +376,7 @@ Public Overrides Function TestComplete() As Client.Plugin.Base.AssignedUnit.Read
             ' folders before returning. If that close fails, its state replaces the original
             ' one.
             If oReadyState1.ReadyState = CType(0, Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState) Then
-                Dim oReadyState2 As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.DestinationFilePath(Resources), Paths.TemplateFolder(Resources), Resources)
+                Dim oReadyState2 As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
 
                 If oReadyState2.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
@@ -409,7 +409,7 @@ Public Overrides Function TestComplete() As Client.Plugin.Base.AssignedUnit.Read
         My.Component.TestComplete.RestoreUserParameters(userParameters)
 
         'Ferme tous les fichiers ouvert dans les dossiers Jalralor
-        Dim oReadyState4 As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.DestinationFilePath(Resources), Paths.TemplateFolder(Resources), Resources)
+        Dim oReadyState4 As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
 
         If oReadyState4.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -109,7 +109,7 @@ Friend Class AU4x6201
 
             ' On an invalid application nothing else runs, so userParameters stays Nothing and
             ' MyBase.PreInit is not called.
-            If Not mReadyState.ReadyState = ReadyState.EnuReadyState.OK Then
+            If Not mReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return mReadyState
             End If
@@ -366,7 +366,7 @@ Friend Class AU4x6201
             ReadyState = My.Component.PreTest.CommonTasks(Resources)
             ' Each check returns its failing state at once, so later checks run only when all
             ' earlier ones passed. The first failing check decides the state returned.
-            If ReadyState.ReadyState <> ReadyState.EnuReadyState.OK Then
+            If ReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyState
             End If
@@ -377,7 +377,7 @@ Friend Class AU4x6201
 
             'Check if the application is in Edit mode (Specific functionality to excel 2013)
             ReadyState = My.Component.PreTest.IsInEditMode(Resources)
-            If Not ReadyState.ReadyState = ReadyState.EnuReadyState.OK Then
+            If Not ReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyState
             End If
@@ -387,42 +387,42 @@ Friend Class AU4x6201
             ReadyState = My.Component.PreTest.GetWorkBook(Resources, mWorkBook, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
             'test if the workbook is currentlyused by the user
 
-            If Not ReadyState.ReadyState = ReadyState.EnuReadyState.OK Then
+            If Not ReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyState
             End If
 
             ReadyState = My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
 
-            If Not ReadyState.ReadyState = ReadyState.EnuReadyState.OK Then
+            If Not ReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyState
             End If
 
             ReadyState = My.Component.PreTest.IsWorkBookActive(Resources, mWorkBook)
 
-            If Not ReadyState.ReadyState = ReadyState.EnuReadyState.OK Then
+            If Not ReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyState
             End If
 
             ReadyState = My.Component.PreTest.IsSheetNumberOK(Resources, mWorkBook, workbookManager.SheetsCount)
 
-            If Not ReadyState.ReadyState = ReadyState.EnuReadyState.OK Then
+            If Not ReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyState
             End If
 
             ReadyState = My.Component.PreTest.IsSheetsNameOK(Resources, mWorkBook, workbookManager.SheetsNames)
 
-            If Not ReadyState.ReadyState = ReadyState.EnuReadyState.OK Then
+            If Not ReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyState
             End If
 
             ReadyState = My.Component.PreTest.IsSheetActive(Resources, CType(mWorkBook.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet))
 
-            If Not ReadyState.ReadyState = ReadyState.EnuReadyState.OK Then
+            If Not ReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyState
             End If
@@ -430,7 +430,7 @@ Friend Class AU4x6201
             ' These are the same three cells recorded in CellsReferenceText during
             ' InitComplete and scored in Test.
             ReadyState = My.Component.PreTest.IsValidCell(Resources, CType(mWorkBook.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet), "G6", "G9", "H12")
-            If Not ReadyState.ReadyState = ReadyState.EnuReadyState.OK Then
+            If Not ReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyState
             End If
@@ -438,7 +438,7 @@ Friend Class AU4x6201
             'Check if all the comment were not removed
             ReadyState = My.Component.PreTest.IsCommentOK(CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager), mWorkBook, workbookManager.CommentCells)
 
-            If Not ReadyState.ReadyState = ReadyState.EnuReadyState.OK Then
+            If Not ReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyState
             End If
@@ -507,7 +507,7 @@ Friend Class AU4x6201
                     TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
                     ' A wrong answer still returns OK. The state reports that the test ran,
                     ' and the outcome is carried in result.
-                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
 
                 varSolution += 1
@@ -535,7 +535,7 @@ Friend Class AU4x6201
             mWorkSheet = Nothing
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "Test")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
     ''' <summary>
     ''' Post-Test phase : Closes all opened files in Jalralor working dir but those which are currently used by the user and leave his environment as it was before. step : 100%
@@ -559,14 +559,14 @@ Friend Class AU4x6201
 
             'Execute all commons tasks of the TestComplete method for all components (Execute for all AU101 without exception)
             Dim ReadyState As ReadyState = My.Component.TestComplete.CommonTasks(Resources)
-            If Not ReadyState.ReadyState = ReadyState.EnuReadyState.OK Then
+            If Not ReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
 
                 ' PrxNok is the only failing state that still closes all files in the working
                 ' folders before returning.
-                If ReadyState.ReadyState = ReadyState.EnuReadyState.PrxNok Then
+                If ReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
                     Dim closeState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
 
-                    If Not closeState.ReadyState = ReadyState.EnuReadyState.OK Then
+                    If Not closeState.ReadyState = ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return closeState
                     End If
@@ -587,7 +587,7 @@ Friend Class AU4x6201
 
             ReadyState = My.Component.PreTest.IsInEditMode(Resources)
 
-            If Not ReadyState.ReadyState = ReadyState.EnuReadyState.OK Then
+            If Not ReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return ReadyState
             End If
@@ -601,7 +601,7 @@ Friend Class AU4x6201
             'Close file in jalralor working directory which were opened by the AU and not used by the user.
             ReadyState = My.Component.TestComplete.CloseOtherFiles(Resources)
 
-            If Not ReadyState.ReadyState = ReadyState.EnuReadyState.OK Then
+            If Not ReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return ReadyState
             End If
@@ -612,7 +612,7 @@ Friend Class AU4x6201
             'we can finaly close alll files in jalralor working dir
             ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
 
-            If Not ReadyState.ReadyState = ReadyState.EnuReadyState.OK Then
+            If Not ReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return ReadyState
             End If

@@ -122,7 +122,7 @@ Friend Class AU4x6204
       ' A failing application check returns its ReadyState before any common task runs.
       Dim preInitResult As ReadyState = My.Component.PreInit.IsValidApplication(Resources)
 
-      If Not (preInitResult.ReadyState = ReadyState.EnuReadyState.OK) Then
+      If Not (preInitResult.ReadyState = ReadyState.EnuReadyState.Ok) Then
 
         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
 
@@ -363,7 +363,7 @@ Friend Class AU4x6204
       Dim preTestResult As ReadyState
 
       preTestResult = My.Component.PreTest.CommonTasks(Resources)
-      If (preTestResult.ReadyState <> ReadyState.EnuReadyState.OK) Then
+      If (preTestResult.ReadyState <> ReadyState.EnuReadyState.Ok) Then
 
         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
         Return preTestResult
@@ -373,7 +373,7 @@ Friend Class AU4x6204
       My.Component.ApplicationManager.Activate()
 
       preTestResult = My.Component.PreTest.IsInEditMode(Resources)
-      If (preTestResult.ReadyState <> ReadyState.EnuReadyState.OK) Then
+      If (preTestResult.ReadyState <> ReadyState.EnuReadyState.Ok) Then
 
         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
         Return preTestResult
@@ -383,7 +383,7 @@ Friend Class AU4x6204
       ' workBook is Nothing before this call, and the checks below read it, so this call has to
       ' come first.
       preTestResult = My.Component.PreTest.GetWorkBook(Resources, workBook, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-      If (preTestResult.ReadyState <> ReadyState.EnuReadyState.OK) Then
+      If (preTestResult.ReadyState <> ReadyState.EnuReadyState.Ok) Then
 
         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
         Return preTestResult
@@ -391,7 +391,7 @@ Friend Class AU4x6204
       End If
 
       preTestResult = My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
-      If (preTestResult.ReadyState <> ReadyState.EnuReadyState.OK) Then
+      If (preTestResult.ReadyState <> ReadyState.EnuReadyState.Ok) Then
 
         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
         Return preTestResult
@@ -399,7 +399,7 @@ Friend Class AU4x6204
       End If
 
       preTestResult = My.Component.PreTest.IsWorkBookActive(Resources, workBook)
-      If (preTestResult.ReadyState <> ReadyState.EnuReadyState.OK) Then
+      If (preTestResult.ReadyState <> ReadyState.EnuReadyState.Ok) Then
 
         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
         Return preTestResult
@@ -409,7 +409,7 @@ Friend Class AU4x6204
       ' SheetsCount and SheetsNames were recorded in InitComplete, so adding, removing or renaming
       ' a sheet fails here.
       preTestResult = My.Component.PreTest.IsSheetNumberOK(Resources, workBook, workbookManager.SheetsCount)
-      If (preTestResult.ReadyState <> ReadyState.EnuReadyState.OK) Then
+      If (preTestResult.ReadyState <> ReadyState.EnuReadyState.Ok) Then
 
         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
         Return preTestResult
@@ -417,7 +417,7 @@ Friend Class AU4x6204
       End If
 
       preTestResult = My.Component.PreTest.IsSheetsNameOK(Resources, workBook, workbookManager.SheetsNames)
-      If (preTestResult.ReadyState <> ReadyState.EnuReadyState.OK) Then
+      If (preTestResult.ReadyState <> ReadyState.EnuReadyState.Ok) Then
 
         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
         Return preTestResult
@@ -426,7 +426,7 @@ Friend Class AU4x6204
 
       ' Sheet 1 must be the active sheet.
       preTestResult = My.Component.PreTest.IsSheetActive(Resources, CType(workBook.Sheets(1), Worksheet))
-      If (preTestResult.ReadyState <> ReadyState.EnuReadyState.OK) Then
+      If (preTestResult.ReadyState <> ReadyState.EnuReadyState.Ok) Then
 
         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
         Return preTestResult
@@ -444,14 +444,14 @@ Friend Class AU4x6204
 
       ' KO_Final with General_Message_D is returned only when all eight sheet-1 comments fail
       ' IsCommentOK. A single passing cell lets PreTest go on. Z1 and Z5 are not checked here.
-      If (Not isCommentE13OK.ReadyState = ReadyState.EnuReadyState.OK) And
-      (Not isCommentL11OK.ReadyState = ReadyState.EnuReadyState.OK) And
-      (Not isCommentF5OK.ReadyState = ReadyState.EnuReadyState.OK) And
-      (Not isCommentZ45OK.ReadyState = ReadyState.EnuReadyState.OK) And
-      (Not isCommentA45OK.ReadyState = ReadyState.EnuReadyState.OK) And
-      (Not isCommentB45OK.ReadyState = ReadyState.EnuReadyState.OK) And
-      (Not isCommentC45OK.ReadyState = ReadyState.EnuReadyState.OK) And
-      (Not isCommentD45OK.ReadyState = ReadyState.EnuReadyState.OK) Then
+      If (Not isCommentE13OK.ReadyState = ReadyState.EnuReadyState.Ok) And
+      (Not isCommentL11OK.ReadyState = ReadyState.EnuReadyState.Ok) And
+      (Not isCommentF5OK.ReadyState = ReadyState.EnuReadyState.Ok) And
+      (Not isCommentZ45OK.ReadyState = ReadyState.EnuReadyState.Ok) And
+      (Not isCommentA45OK.ReadyState = ReadyState.EnuReadyState.Ok) And
+      (Not isCommentB45OK.ReadyState = ReadyState.EnuReadyState.Ok) And
+      (Not isCommentC45OK.ReadyState = ReadyState.EnuReadyState.Ok) And
+      (Not isCommentD45OK.ReadyState = ReadyState.EnuReadyState.Ok) Then
 
         Dim messageBoxContent As New commonForms.MessageBoxContent()
         With messageBoxContent
@@ -463,14 +463,14 @@ Friend Class AU4x6204
 
         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest", "General_Message_D")
 
-        Return New ReadyState(ReadyState.EnuReadyState.KO_Final, messageBoxContent)
+        Return New ReadyState(ReadyState.EnuReadyState.Ko, messageBoxContent)
 
       End If
 
       ' Sheets 2 to 4 are checked in turn, and the first D11 that fails ends PreTest with its own
       ' result.
       preTestResult = My.Component.PreTest.IsCommentOK(Resources, workBook, 2, "D11")
-      If (preTestResult.ReadyState <> ReadyState.EnuReadyState.OK) Then
+      If (preTestResult.ReadyState <> ReadyState.EnuReadyState.Ok) Then
 
         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
         Return preTestResult
@@ -478,7 +478,7 @@ Friend Class AU4x6204
       End If
 
       preTestResult = My.Component.PreTest.IsCommentOK(Resources, workBook, 3, "D11")
-      If (preTestResult.ReadyState <> ReadyState.EnuReadyState.OK) Then
+      If (preTestResult.ReadyState <> ReadyState.EnuReadyState.Ok) Then
 
         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
         Return preTestResult
@@ -486,7 +486,7 @@ Friend Class AU4x6204
       End If
 
       preTestResult = My.Component.PreTest.IsCommentOK(Resources, workBook, 4, "D11")
-      If (preTestResult.ReadyState <> ReadyState.EnuReadyState.OK) Then
+      If (preTestResult.ReadyState <> ReadyState.EnuReadyState.Ok) Then
 
         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
         Return preTestResult
@@ -560,7 +560,7 @@ Friend Class AU4x6204
 
         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_A")
 
-        Return New ReadyState(ReadyState.EnuReadyState.OK)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
       End If
 
@@ -575,7 +575,7 @@ Friend Class AU4x6204
 
         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
 
-        Return New ReadyState(ReadyState.EnuReadyState.OK)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
       End If
 
@@ -586,7 +586,7 @@ Friend Class AU4x6204
 
         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_C")
 
-        Return New ReadyState(ReadyState.EnuReadyState.OK)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
       End If
 
@@ -600,7 +600,7 @@ Friend Class AU4x6204
 
         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_A")
 
-        Return New ReadyState(ReadyState.EnuReadyState.OK)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
       End If
 
@@ -613,7 +613,7 @@ Friend Class AU4x6204
 
         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_A")
 
-        Return New ReadyState(ReadyState.EnuReadyState.OK)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
       End If
 
@@ -626,7 +626,7 @@ Friend Class AU4x6204
 
         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_D")
 
-        Return New ReadyState(ReadyState.EnuReadyState.OK)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
       End If
 
@@ -663,7 +663,7 @@ Friend Class AU4x6204
 
     Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
 
-    Return New ReadyState(ReadyState.EnuReadyState.OK)
+    Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
   End Function
 
@@ -685,15 +685,15 @@ Friend Class AU4x6204
 
       Dim testCompleteResult As ReadyState = My.Component.TestComplete.CommonTasks(Resources)
 
-      If Not (testCompleteResult.ReadyState = ReadyState.EnuReadyState.OK) Then
+      If Not (testCompleteResult.ReadyState = ReadyState.EnuReadyState.Ok) Then
 
         ' On KO_Retry, the files in the folders are closed before the retry result is returned. If
         ' that closing fails, its own result is returned instead.
-        If (testCompleteResult.ReadyState = ReadyState.EnuReadyState.KO_Retry) Then
+        If (testCompleteResult.ReadyState = ReadyState.EnuReadyState.Ko) Then
 
           Dim autoTestCompleteResult As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
 
-          If Not (autoTestCompleteResult.ReadyState = ReadyState.EnuReadyState.OK) Then
+          If Not (autoTestCompleteResult.ReadyState = ReadyState.EnuReadyState.Ok) Then
 
             Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
 
@@ -711,7 +711,7 @@ Friend Class AU4x6204
 
       ' The same edit-mode check as in PreTest guards the closing steps below.
       testCompleteResult = My.Component.PreTest.IsInEditMode(Resources)
-      If (testCompleteResult.ReadyState <> ReadyState.EnuReadyState.OK) Then
+      If (testCompleteResult.ReadyState <> ReadyState.EnuReadyState.Ok) Then
 
         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
         Return testCompleteResult
@@ -724,7 +724,7 @@ Friend Class AU4x6204
 
       testCompleteResult = My.Component.TestComplete.CloseOtherFiles(Resources)
 
-      If Not (testCompleteResult.ReadyState = ReadyState.EnuReadyState.OK) Then
+      If Not (testCompleteResult.ReadyState = ReadyState.EnuReadyState.Ok) Then
 
         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
 
@@ -738,7 +738,7 @@ Friend Class AU4x6204
 
       testCompleteResult = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
 
-      If Not (testCompleteResult.ReadyState = ReadyState.EnuReadyState.OK) Then
+      If Not (testCompleteResult.ReadyState = ReadyState.EnuReadyState.Ok) Then
 
         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
 

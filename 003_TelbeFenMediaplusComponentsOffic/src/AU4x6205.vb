@@ -111,7 +111,7 @@ Friend Class AU4x6205
             ' If the application check fails, its state is returned at once. CommonTasks,
             ' SaveUserParameters and the base PreInit do not run.
             poReadyState = My.Component.PreInit.IsValidApplication(Me.Resources)
-            If poReadyState.ReadyState <> Me.nReadyState.Ok Then
+            If poReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return poReadyState
             End If
@@ -254,17 +254,17 @@ Friend Class AU4x6205
             ' on test également la présence de la range JALRALOR 
 
             offWorksheet = My.Component.ApplicationManager.Application.ActiveWorkbook.Sheets.Item(1)
-            offRange = offWorksheet.Range("H1:I1", Type.Missing)
+            offRange = offWorksheet.Range("H1:I1", System.Type.Missing)
             ' JALRALOR starts on H1:I1 of sheet 1 and is created hidden, since the third
             ' argument (Visible) is False. checkRangeName later requires it to refer to
             ' $A$1:$B$1, so it passes only if its reference itself ends up at A1:B1.
-            My.Component.ApplicationManager.Application.ActiveWorkbook.Names.Add("JALRALOR", offRange, False, Type.Missing, Type.Missing, Type.Missing, Type.Missing, _
-                Type.Missing, Type.Missing, Type.Missing, Type.Missing)
+            My.Component.ApplicationManager.Application.ActiveWorkbook.Names.Add("JALRALOR", offRange, False, System.Type.Missing, System.Type.Missing, System.Type.Missing, System.Type.Missing, _
+                System.Type.Missing, System.Type.Missing, System.Type.Missing, System.Type.Missing)
 
             ' The displayed text of H1 is stored at index 0 of CellsReferenceText. Test and
             ' checkCellA1 both read index 0, so it must stay the first entry. Test expects
             ' this text to have left H1 and to appear in A1.
-            Me.workbookManager.CellsReferenceText.Add(New KeyValuePair(Of String, String)("H1", offWorksheet.Range("H1", Type.Missing).Text.ToString))
+            Me.workbookManager.CellsReferenceText.Add(New KeyValuePair(Of String, String)("H1", offWorksheet.Range("H1", System.Type.Missing).Text.ToString))
 
             ' Writes the comments, selections and hidden name into the working file before the
             ' learner begins.
@@ -302,7 +302,7 @@ Friend Class AU4x6205
             ' COMMON TASKS :
             poReadyState = My.Component.PreTest.CommonTasks(Me.Resources)
             ' gestion du readystate en testant que le test ne s'est pas correctement passé
-            If poReadyState.ReadyState <> Me.nReadyState.Ok Then
+            If poReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return poReadyState
             End If
@@ -311,14 +311,14 @@ Friend Class AU4x6205
 
             ' Indique que l'application est en mode édition dans une cellule
             poReadyState = My.Component.PreTest.IsInEditMode(Me.Resources)
-            If poReadyState.ReadyState <> Me.nReadyState.Ok Then
+            If poReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return poReadyState
             End If
 
             ' Indique que le fichier de travail est bien ouvert
             poReadyState = My.Component.PreTest.GetWorkBook(Me.Resources, oWorkBook, Me.Paths.WorkingFile(Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Me.Paths)
-            If poReadyState.ReadyState <> Me.nReadyState.Ok Then
+            If poReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return poReadyState
             End If
@@ -326,27 +326,27 @@ Friend Class AU4x6205
             ' Indique que le fichier fait bien partie des objets de l'application 
             ' mais qu'il n'a pas été rendu visible
             poReadyState = My.Component.PreTest.IsWorkBookHide(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1"))
-            If poReadyState.ReadyState <> Me.nReadyState.Ok Then
+            If poReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return poReadyState
             End If
 
             poReadyState = My.Component.PreTest.IsWorkBookActive(Me.Resources, oWorkBook)
-            If poReadyState.ReadyState <> Me.nReadyState.Ok Then
+            If poReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return poReadyState
             End If
 
             ' teste le nombre de feuilles
             poReadyState = My.Component.PreTest.IsSheetNumberOK(Me.Resources, oWorkBook, Me.workbookManager.SheetsCount)
-            If poReadyState.ReadyState <> Me.nReadyState.Ok Then
+            If poReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return poReadyState
             End If
 
             ' teste le nom des feuilles de calcul
             poReadyState = My.Component.PreTest.IsSheetsNameOK(Me.Resources, oWorkBook, Me.workbookManager.SheetsNames)
-            If poReadyState.ReadyState <> Me.nReadyState.Ok Then
+            If poReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return poReadyState
             End If
@@ -354,7 +354,7 @@ Friend Class AU4x6205
             ' teste si une feuille de calcul active
             poReadyState = My.Component.PreTest.IsSheetActive(Me.Resources, DirectCast(oWorkBook.Sheets(1), ExcelInterop.Worksheet))
             ' teste que la feuille spécifiée est active
-            If poReadyState.ReadyState <> Me.nReadyState.Ok Then
+            If poReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return poReadyState
             End If
@@ -362,31 +362,31 @@ Friend Class AU4x6205
             ' Verification des commentaires / comme clairement nous sommes pas a 1 commentaire par cellule,
             ' nous sommes forcé d'appeler le test pour chaque commentaires, d'ou une méthode spécifique
             poReadyState = My.Component.PreTest.IsCommentOK(Me.Resources, oWorkBook, 1, "E12")
-            If poReadyState.ReadyState <> Me.nReadyState.Ok Then
+            If poReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return poReadyState
             End If
 
             poReadyState = My.Component.PreTest.IsCommentOK(Me.Resources, oWorkBook, 1, "L11")
-            If poReadyState.ReadyState <> Me.nReadyState.Ok Then
+            If poReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return poReadyState
             End If
 
             poReadyState = My.Component.PreTest.IsCommentOK(Me.Resources, oWorkBook, 2, "D11")
-            If poReadyState.ReadyState <> Me.nReadyState.Ok Then
+            If poReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return poReadyState
             End If
 
             poReadyState = My.Component.PreTest.IsCommentOK(Me.Resources, oWorkBook, 3, "D11")
-            If poReadyState.ReadyState <> Me.nReadyState.Ok Then
+            If poReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return poReadyState
             End If
 
             poReadyState = My.Component.PreTest.IsCommentOK(Me.Resources, oWorkBook, 4, "D11")
-            If poReadyState.ReadyState <> Me.nReadyState.Ok Then
+            If poReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return poReadyState
             End If
@@ -434,7 +434,7 @@ Friend Class AU4x6205
             ' Sheet 1 of the active workbook is taken as the working file; PreTest's
             ' IsWorkBookActive check is what stands behind that.
             offWorksheet = My.Component.ApplicationManager.Application.ActiveWorkbook.Sheets(1)
-            offRangeA1 = offWorksheet.Range("A1", Type.Missing)
+            offRangeA1 = offWorksheet.Range("A1", System.Type.Missing)
 
             If Not checkCellA1(offRangeA1) Then
                 result.Score = 0
@@ -453,7 +453,7 @@ Friend Class AU4x6205
             End If
 
             ' checkCellH1 includes checkBorderCell & checkRangeName
-            offRangeH1 = offWorksheet.Range("H1", Type.Missing)
+            offRangeH1 = offWorksheet.Range("H1", System.Type.Missing)
             ' si le contenu de la cellule est identique au CellsReference => KO
             If offRangeH1.Text.ToString.ToLower.TrimEnd({}) = Me.workbookManager.CellsReferenceText(0).Value.ToLower.TrimEnd({}) Then
                 result.Score = 0
@@ -473,8 +473,8 @@ Friend Class AU4x6205
             End If
 
 
-            offRangeZ1 = offWorksheet.Range("Z1", Type.Missing)
-            offRangeA50 = offWorksheet.Range("A50", Type.Missing)
+            offRangeZ1 = offWorksheet.Range("Z1", System.Type.Missing)
+            offRangeA50 = offWorksheet.Range("A50", System.Type.Missing)
             ' Not has lower precedence than =, so each term reads as Not (note =
             ' Comment_General). Both notes must still hold exactly that text.
             If Not offRangeZ1.NoteText() = Me.Resources.GetStringValue("Comment_General") Or Not offRangeA50.NoteText() = Me.Resources.GetStringValue("Comment_General") Then
@@ -485,7 +485,7 @@ Friend Class AU4x6205
             End If
 
             'No "."
-            If offWorksheet.Range("C1", Type.Missing).Text.ToString = "." OrElse offWorksheet.Range("A2", Type.Missing).Text.ToString = "." Then
+            If offWorksheet.Range("C1", System.Type.Missing).Text.ToString = "." OrElse offWorksheet.Range("A2", System.Type.Missing).Text.ToString = "." Then
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_A")
                 TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_A")
@@ -533,13 +533,13 @@ Friend Class AU4x6205
 
             '' Close the working file
             poReadyState = My.Component.TestComplete.CommonTasks(Me.Resources)
-            If poReadyState.ReadyState <> Me.nReadyState.Ok Then
+            If poReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On an Error state, all files in the working and template folders are closed.
                 ' If that also fails, its state is returned instead of the original one.
                 ' RestoreUserParameters never runs on this path.
-                If poReadyState.ReadyState = Me.nReadyState.[Error] Then
+                If poReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim poCloseReadyState As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Resources), Resources)
-                    If poCloseReadyState.ReadyState <> Me.nReadyState.Ok Then
+                    If poCloseReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                         Return poCloseReadyState
                     End If
@@ -551,7 +551,7 @@ Friend Class AU4x6205
 
             ' Indique que l'application est en mode édition dans une cellule
             poReadyState = My.Component.PreTest.IsInEditMode(Me.Resources)
-            If poReadyState.ReadyState <> Me.nReadyState.Ok Then
+            If poReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return poReadyState
             End If
@@ -559,7 +559,7 @@ Friend Class AU4x6205
             My.Component.TestComplete.CloseWorkingFile(Me.Resources, 1, True)
 
             poReadyState = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If poReadyState.ReadyState <> Me.nReadyState.Ok Then
+            If poReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return poReadyState
             End If
@@ -569,7 +569,7 @@ Friend Class AU4x6205
             My.Component.TestComplete.RestoreUserParameters(userParameters)
             ' PROBES :
             poReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Resources), Resources)
-            If poReadyState.ReadyState <> Me.nReadyState.Ok Then
+            If poReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return poReadyState
             End If

@@ -58,7 +58,7 @@ Friend Class AU4x6207
         TraceHelp.DebutTrace(Me.GetType().ToString(), "PreInit")
         Try
             Dim readyState As AssignedUnit.ReadyState = My.Component.PreInit.IsValidApplication(Resources)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return readyState
             End If
@@ -232,7 +232,7 @@ Friend Class AU4x6207
             ' Each check returns its non-Yes state at once, so later checks can assume the
             ' earlier ones passed. For example, Sheets(1) is used only after the sheet count
             ' and names match.
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return readyState
             End If
@@ -240,41 +240,41 @@ Friend Class AU4x6207
             My.Component.ApplicationManager.Activate()
 
             readyState = My.Component.PreTest.IsInEditMode(Resources)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return readyState
             End If
 
             readyState = My.Component.PreTest.GetWorkBook(Resources, workbook, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return readyState
             End If
 
             readyState = My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return readyState
             End If
             readyState = My.Component.PreTest.IsWorkBookActive(Resources, workbook)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return readyState
             End If
 
             readyState = My.Component.PreTest.IsSheetNumberOK(Resources, workbook, bookManager.SheetsCount)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return readyState
             End If
 
             readyState = My.Component.PreTest.IsSheetsNameOK(Resources, workbook, bookManager.SheetsNames)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return readyState
             End If
 
             readyState = My.Component.PreTest.IsSheetActive(Resources, workbook.Sheets(1))
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return readyState
             End If
@@ -282,14 +282,14 @@ Friend Class AU4x6207
 
             ' Same two ranges that Test later requires to be shaded.
             readyState = My.Component.PreTest.IsValidCell(Resources, workbook.Sheets(1), {"A11:E11", "G11:L11"})
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return readyState
             End If
 
             ' Checks the comment list filled in InitComplete.
             readyState = My.Component.PreTest.IsCommentOK(Resources, workbook, bookManager.CommentCells)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return readyState
             End If
@@ -344,7 +344,7 @@ Friend Class AU4x6207
                     TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_A")
                     ' A failed check still returns Yes because the test itself ran. The score
                     ' of 0 and the message carry the outcome.
-                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Yes)
+                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
             Next
             ' Indices 5 to 10 are G11 to L11, and a change here gives Html_Response_C. Text
@@ -358,7 +358,7 @@ Friend Class AU4x6207
                     result.Score = 0
                     result.Message = Resources.GetStringValue("Html_Response_C")
                     TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_C")
-                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Yes)
+                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
             Next
 
@@ -369,7 +369,7 @@ Friend Class AU4x6207
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Yes)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Each neighbour is checked on its own because HasTintAndShade needs every cell to
@@ -382,7 +382,7 @@ Friend Class AU4x6207
                     result.Score = 0
                     result.Message = Resources.GetStringValue("Html_Response_D")
                     TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_D")
-                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Yes)
+                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
             Next
             ' Reached only when all 11 texts are unchanged, both ranges are fully shaded and
@@ -407,7 +407,7 @@ Friend Class AU4x6207
             ranges = Nothing
         End Try
         TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Yes)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As AssignedUnit.ReadyState
@@ -415,12 +415,12 @@ Friend Class AU4x6207
         TraceHelp.DebutTrace(Me.GetType().ToString(), "TestComplete")
         Try
             Dim readyState As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Resources)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Undefined still closes every file under the exercise folders, and then the
                 ' original state is returned unless that closing itself fails.
-                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Undefined Then
+                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes Then
+                    If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return readyState
                     End If
@@ -431,14 +431,14 @@ Friend Class AU4x6207
             End If
 
             readyState = My.Component.PreTest.IsInEditMode(Resources)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return readyState
             End If
 
             My.Component.TestComplete.CloseWorkingFile(Resources, 1, True)
             readyState = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return readyState
             End If
@@ -447,7 +447,7 @@ Friend Class AU4x6207
             ' files have closed. Any earlier return leaves them as the exercise set them.
             My.Component.TestComplete.RestoreUserParameters(savedUserParameters)
             readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Yes Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return readyState
             End If

@@ -112,7 +112,7 @@ Friend Class AU4x6209 : Inherits AssignedUnitModel
             ReadyState = My.Component.PreInit.IsValidApplication(Me.Resources)
             ' When the application is not valid, no user settings are saved and the base
             ' PreInit is not called.
-            If Not (ReadyState.ReadyState = ReadyState.EnuReadyState.Success) Then
+            If Not (ReadyState.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return ReadyState
             End If
@@ -326,7 +326,7 @@ Friend Class AU4x6209 : Inherits AssignedUnitModel
             ReadyState = My.Component.PreTest.CommonTasks(Me.Resources)
             ' Each check returns its own non-success state at once, so the later checks and
             ' the base PreTest are skipped.
-            If Not (ReadyState.ReadyState = ReadyState.EnuReadyState.Success) Then
+            If Not (ReadyState.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return ReadyState
             End If
@@ -336,7 +336,7 @@ Friend Class AU4x6209 : Inherits AssignedUnitModel
             ' This is checked before any workbook is read, because Excel refuses automation
             ' calls while a cell is being edited.
             ReadyState = My.Component.PreTest.IsInEditMode(Me.Resources)
-            If Not (ReadyState.ReadyState = ReadyState.EnuReadyState.Success) Then
+            If Not (ReadyState.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return ReadyState
             End If
@@ -345,7 +345,7 @@ Friend Class AU4x6209 : Inherits AssignedUnitModel
             ' uses it.
             ReadyState = My.Component.PreTest.GetWorkBook(Me.Resources, workBook, Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Me.Paths)
 
-            If Not (ReadyState.ReadyState = ReadyState.EnuReadyState.Success) Then
+            If Not (ReadyState.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return ReadyState
             End If
@@ -353,7 +353,7 @@ Friend Class AU4x6209 : Inherits AssignedUnitModel
 
             ReadyState = My.Component.PreTest.IsWorkBookHide(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1"))
 
-            If Not (ReadyState.ReadyState = ReadyState.EnuReadyState.Success) Then
+            If Not (ReadyState.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return ReadyState
             End If
@@ -361,7 +361,7 @@ Friend Class AU4x6209 : Inherits AssignedUnitModel
 
             ReadyState = My.Component.PreTest.IsWorkBookActive(Me.Resources, workBook)
 
-            If Not (ReadyState.ReadyState = ReadyState.EnuReadyState.Success) Then
+            If Not (ReadyState.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return ReadyState
             End If
@@ -370,7 +370,7 @@ Friend Class AU4x6209 : Inherits AssignedUnitModel
             ' another sheet as sheet 1.
             ReadyState = My.Component.PreTest.IsSheetNumberOK(Me.Resources, workBook, workbookManager.SheetsCount)
 
-            If Not (ReadyState.ReadyState = ReadyState.EnuReadyState.Success) Then
+            If Not (ReadyState.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return ReadyState
             End If
@@ -378,14 +378,14 @@ Friend Class AU4x6209 : Inherits AssignedUnitModel
 
             ReadyState = My.Component.PreTest.IsSheetsNameOK(Me.Resources, workBook, workbookManager.SheetsNames)
 
-            If Not (ReadyState.ReadyState = ReadyState.EnuReadyState.Success) Then
+            If Not (ReadyState.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return ReadyState
             End If
 
             ReadyState = My.Component.PreTest.IsSheetActive(Me.Resources, DirectCast(workBook.Sheets(1), ExcelApi.Worksheet))
 
-            If Not (ReadyState.ReadyState = ReadyState.EnuReadyState.Success) Then
+            If Not (ReadyState.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return ReadyState
             End If
@@ -394,14 +394,14 @@ Friend Class AU4x6209 : Inherits AssignedUnitModel
             ' A5 is the top-left cell of the graded block and the cell Test reads.
             ReadyState = My.Component.PreTest.IsEmptyCell(Me.Resources, DirectCast(workBook.Sheets(1), ExcelApi.Worksheet), "A5")
 
-            If Not (ReadyState.ReadyState = ReadyState.EnuReadyState.Success) Then
+            If Not (ReadyState.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return ReadyState
             End If
 
             ReadyState = My.Component.PreTest.IsCommentOK(Me.Resources, workBook, workbookManager.CommentCells)
 
-            If Not (ReadyState.ReadyState = ReadyState.EnuReadyState.Success) Then
+            If Not (ReadyState.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return ReadyState
             End If
@@ -483,7 +483,7 @@ Friend Class AU4x6209 : Inherits AssignedUnitModel
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_B")
-                Return New ReadyState(ReadyState.EnuReadyState.Success)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' This value gets its own message (response A), so it must stay ahead of the
@@ -492,7 +492,7 @@ Friend Class AU4x6209 : Inherits AssignedUnitModel
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_A")
                 TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_A")
-                Return New ReadyState(ReadyState.EnuReadyState.Success)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' Orientation is compared through its string form, so only exactly 45 passes; 44,
@@ -501,7 +501,7 @@ Friend Class AU4x6209 : Inherits AssignedUnitModel
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_C")
-                Return New ReadyState(ReadyState.EnuReadyState.Success)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' These cells lie around the target block: A4 above it, A11 below it, B5 beside
@@ -520,7 +520,7 @@ Friend Class AU4x6209 : Inherits AssignedUnitModel
                     result.Score = 0
                     result.Message = Me.Resources.GetStringValue("Html_Response_D")
                     TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_D")
-                    Return New ReadyState(ReadyState.EnuReadyState.Success)
+                    Return New ReadyState(ReadyState.EnuReadyState.Ok)
                 End If
             Next
 
@@ -554,7 +554,7 @@ Friend Class AU4x6209 : Inherits AssignedUnitModel
 
         TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Ok")
 
-        Return New ReadyState(ReadyState.EnuReadyState.Success)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -577,14 +577,14 @@ Friend Class AU4x6209 : Inherits AssignedUnitModel
             ' On any state other than success, the remaining closing steps and the settings
             ' restore are skipped.
             readyState = My.Component.TestComplete.CommonTasks(Me.Resources)
-            If Not (readyState.ReadyState = readyState.EnuReadyState.Success) Then
+            If Not (readyState.ReadyState = readyState.EnuReadyState.Ok) Then
 
                 ' On partial success the working folders are still closed, but the partial
                 ' state is returned unless that closing fails.
-                If readyState.ReadyState = readyState.EnuReadyState.PartialSuccess Then
+                If readyState.ReadyState = readyState.EnuReadyState.Ko Then
 
                     Dim readyStatefileClosing As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-                    If Not (readyStatefileClosing.ReadyState = ReadyState.EnuReadyState.Success) Then
+                    If Not (readyStatefileClosing.ReadyState = ReadyState.EnuReadyState.Ok) Then
                         TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                         Return readyStatefileClosing
                     End If
@@ -599,7 +599,7 @@ Friend Class AU4x6209 : Inherits AssignedUnitModel
             ' This is checked again here because the files below cannot be closed while a cell
             ' is being edited.
             readyState = My.Component.PreTest.IsInEditMode(Me.Resources)
-            If Not (readyState.ReadyState = readyState.EnuReadyState.Success) Then
+            If Not (readyState.ReadyState = readyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return readyState
             End If
@@ -607,7 +607,7 @@ Friend Class AU4x6209 : Inherits AssignedUnitModel
             My.Component.TestComplete.CloseWorkingFile(Me.Resources, 1, True)
 
             readyState = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If Not (readyState.ReadyState = readyState.EnuReadyState.Success) Then
+            If Not (readyState.ReadyState = readyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return readyState
             End If
@@ -617,7 +617,7 @@ Friend Class AU4x6209 : Inherits AssignedUnitModel
 
             ''''fermeture de tous les fichiers des dossiers de travail si toutefois d'autre applications ont été lancé
             readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-            If Not (readyState.ReadyState = ReadyState.EnuReadyState.Success) Then
+            If Not (readyState.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return readyState
             End If

@@ -115,7 +115,7 @@ Friend Class AU4x6212
             ' in that directory.
             folderInfos = New TelbeFen.Mediaplus.Client.Plugin.Base.Component.FolderInfos()
             folderInfos.SourceFolder = Paths.SourceFilePath
-            folderInfos.DestinationFolder = Paths.DirectoryOfWorkingFiles(Resources)
+            folderInfos.DestinationFolder = Paths.WorkingFolder(Resources)
             fileInfos = New TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
             folderInfos.FileInfosList.Add(fileInfos)
 
@@ -129,7 +129,7 @@ Friend Class AU4x6212
                 My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Microsoft.Office.Interop.Excel.XlWindowState.xlMaximized
             End If
 
-            My.Component.Init.FinalTasks(Paths.DirectoryOfWorkingFiles(Resources))
+            My.Component.Init.FinalTasks(Paths.WorkingFolder(Resources))
 
         Catch exWindowsApplication As WindowsApplicationException
             FinTrace(Me.GetType.ToString, "Init")
@@ -486,8 +486,8 @@ Friend Class AU4x6212
                 ' Only on Cancel are the files in the working and template folders closed
                 ' before returning. Any other state that is not Ok is returned with the files
                 ' left open.
-                If objReadyState.ReadyState = ReadyState.EnuReadyState.Cancel Then
-                    Dim objCloseReadyState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.DirectoryOfWorkingFiles(Resources), Paths.TemplateFolder(Resources), Resources)
+                If objReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
+                    Dim objCloseReadyState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
                     If objCloseReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         FinTrace(Me.GetType.ToString, "TestComplete")
 
@@ -519,7 +519,7 @@ Friend Class AU4x6212
             My.Component.TestComplete.RestoreUserParameters(userParameters)
 
             'pour fermer les fichiers gérer par l'exercice dans le dossier temp et la template
-            objReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.DirectoryOfWorkingFiles(Resources), Paths.TemplateFolder(Resources), Resources)
+            objReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
             If Not objReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "TestComplete")
                 Return objReadyState

@@ -65,7 +65,7 @@ Friend Class AU4x6214
         Dim rsReadyState As AssignedUnit.ReadyState
         Try
             rsReadyState = my.component.PreInit.IsValidApplication(MyBase.Resources)
-            If rsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If rsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return rsReadyState
             End If
@@ -97,7 +97,7 @@ Friend Class AU4x6214
     Public Overrides Function Init() As AssignedUnit.ReadyState
         Dim FilesInfos As FileInfos
         Dim FoldersInfos As FolderInfos
-        Dim oWorkBook As Excel.Workbook = Nothing
+        Dim oWorkBook As Microsoft.Office.Interop.Excel.Workbook = Nothing
         Tools.TraceHelp.DebutTrace(Me.GetType.ToString, "Init")
         Try
 
@@ -125,7 +125,7 @@ Friend Class AU4x6214
                 oWorkBook.Activate()
 
                 If oWorkBook IsNot Nothing Then
-                    my.component.ApplicationManager.Application.ActiveWindow.WindowState = Excel.XlWindowState.xlMaximized
+                    my.component.ApplicationManager.Application.ActiveWindow.WindowState = Microsoft.Office.Interop.Excel.XlWindowState.xlMaximized
                 End If
 
             '===========================================================
@@ -156,7 +156,7 @@ Friend Class AU4x6214
     End Function
     Public Overrides Function InitComplete() As AssignedUnit.ReadyState
 
-        Dim oWorkbook As Excel.Workbook = Nothing
+        Dim oWorkbook As Microsoft.Office.Interop.Excel.Workbook = Nothing
         Tools.TraceHelp.DebutTrace(Me.GetType.ToString, "InitComplete")
         Try
 
@@ -191,7 +191,7 @@ Friend Class AU4x6214
                 ' SheetsNames is 0-based while Sheets is 1-based, so the name of sheet i is
                 ' stored at index i-1. A chart sheet makes the DirectCast throw, and that
                 ' error is reported under the InitComplete error number.
-                WorkbookManager.SheetsNames.Add(DirectCast(oWorkbook.Sheets(i), Excel.Worksheet).Name)
+                WorkbookManager.SheetsNames.Add(DirectCast(oWorkbook.Sheets(i), Microsoft.Office.Interop.Excel.Worksheet).Name)
             Next i
 
             ' Saves the workbook so the working file keeps the comments added above.
@@ -219,13 +219,13 @@ Friend Class AU4x6214
     End Function
     Public Overrides Function PreTest() As AssignedUnit.ReadyState
         Dim rrsReadyState As AssignedUnit.ReadyState
-        Dim oWorkBook As Excel.Workbook = Nothing
+        Dim oWorkBook As Microsoft.Office.Interop.Excel.Workbook = Nothing
         Tools.TraceHelp.DebutTrace(Me.GetType.ToString, "PreTest")
         Try
             ' Each check below returns its own non-ready state at once. The later checks and
             ' the base PreTest then do not run.
             rrsReadyState = my.component.PreTest.CommonTasks(MyBase.Resources)
-            If rrsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If rrsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rrsReadyState
             End If
@@ -235,41 +235,41 @@ Friend Class AU4x6214
             my.component.ApplicationManager.Activate()
 
             rrsReadyState = my.component.PreTest.IsInEditMode(Resources)
-            If rrsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If rrsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rrsReadyState
             End If
 
             'Get Number of worksheet of the base file
             rrsReadyState = my.component.PreTest.GetWorkBook(Resources, oWorkBook, Paths.WorkingFile(MyBase.Resources, MyBase.Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If rrsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If rrsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rrsReadyState
             End If
 
             rrsReadyState = my.component.PreTest.IsWorkBookHide(Resources, MyBase.Resources.GetStringValue("File_DestinationName_1"))
-            If rrsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If rrsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rrsReadyState
             End If
 
             'Verify that the WorkBook is Active
             rrsReadyState = my.component.PreTest.IsWorkBookActive(Resources, oWorkBook)
-            If rrsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If rrsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rrsReadyState
             End If
 
             'Verify that the count of Sheets and that of the Sheets of the Workbook correspond
             rrsReadyState = my.component.PreTest.IsSheetNumberOK(Resources, oWorkBook, WorkbookManager.SheetsCount)
-            If rrsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If rrsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rrsReadyState
             End If
 
             'Verify that Cell has comment
             rrsReadyState = my.component.PreTest.IsCommentOK(MyBase.Resources, oWorkBook, WorkbookManager.CommentCells)
-            If rrsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If rrsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rrsReadyState
             End If
@@ -291,8 +291,8 @@ Friend Class AU4x6214
     End Function
     Public Overrides Function Test(ByRef result As Interfaces.AssignedUnit.Result) As AssignedUnit.ReadyState
 
-        Dim oWorkBook As Excel.Workbook = Nothing
-        Dim oSheet As Excel.Worksheet = Nothing
+        Dim oWorkBook As Microsoft.Office.Interop.Excel.Workbook = Nothing
+        Dim oSheet As Microsoft.Office.Interop.Excel.Worksheet = Nothing
         result = New Interfaces.AssignedUnit.Result
         ' Takes whichever workbook is active. PreTest is where the shown code checks that the
         ' working workbook is the active one.
@@ -304,7 +304,7 @@ Friend Class AU4x6214
 
             ' Indexed by position, so "first sheet" means the leftmost sheet at test time,
             ' whatever its name.
-            oSheet = DirectCast(oWorkBook.Sheets(1), Excel.Worksheet)
+            oSheet = DirectCast(oWorkBook.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet)
 
             'Verify Name of first Sheet
             If Not oSheet.Name.ToLower = MyBase.Resources.GetStringValue("Var_SheetName1").ToLower Then
@@ -314,7 +314,7 @@ Friend Class AU4x6214
                 result.Score = 0
                 result.Message = MyBase.Resources.GetStringValue("Html_Response_A")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.IsReady)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'Verify Name of Sheets
@@ -322,15 +322,15 @@ Friend Class AU4x6214
                 result.Score = 0
                 result.Message = MyBase.Resources.GetStringValue("Html_Response_C")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.IsReady)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'Verify Color of Tab of First Sheet
-            If oSheet.Tab.ColorIndex = Excel.XlColorIndex.xlColorIndexNone Then
+            If oSheet.Tab.ColorIndex = Microsoft.Office.Interop.Excel.XlColorIndex.xlColorIndexNone Then
                 result.Score = 0
                 result.Message = MyBase.Resources.GetStringValue("Html_Response_B")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.IsReady)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             result.Score = 100
@@ -349,7 +349,7 @@ Friend Class AU4x6214
             oSheet = Nothing
         End Try
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.IsReady)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
     Public Overrides Function TestComplete() As AssignedUnit.ReadyState
 
@@ -359,11 +359,11 @@ Friend Class AU4x6214
             Dim rsReadyState As AssignedUnit.ReadyState     'Ready State of the function ending
             'Lancement de la procedure standard de fermeture du fichier
             rsReadyState = my.component.TestComplete.CommonTasks(MyBase.Resources)
-            If rsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If rsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'La fermeture standard du fichier a echouée. 
 
                 'Uniquement si la tentative de fermeture est certaine de fonctionner dans le composant
-                If rsReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.IsNotReady Then
+                If rsReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     '=========================================================================================
                     '==================== Vérification lors de l'échec du premier systeme ====================
                     '=========================================================================================
@@ -372,7 +372,7 @@ Friend Class AU4x6214
                     Dim rsCloseReadyState As AssignedUnit.ReadyState = my.component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     ' When the fallback fails, its state is returned instead of the one from
                     ' CommonTasks.
-                    If rsCloseReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+                    If rsCloseReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return rsCloseReadyState
                     End If
@@ -388,7 +388,7 @@ Friend Class AU4x6214
 
             'Vérifions que l'application Excel est toujours active si c'est le cas, sauvegardons le dernier répertoire utilisé. 
             rsReadyState = my.component.PreTest.IsInEditMode(Resources)
-            If rsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If rsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return rsReadyState
             End If
@@ -398,7 +398,7 @@ Friend Class AU4x6214
 
             'Closing all other file
             rsReadyState = my.component.TestComplete.CloseOtherFiles(Resources)
-            If rsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If rsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return rsReadyState
             End If
@@ -409,7 +409,7 @@ Friend Class AU4x6214
 
             'Closing All files in Jalralor folder
             rsReadyState = my.component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-            If rsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.IsReady Then
+            If rsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return rsReadyState
             End If
@@ -442,14 +442,14 @@ Friend Class AU4x6214
     ''' asks for it to be renamed. With a recorded count of 0 or 1 the loop does not run and the
     ''' result is True.
     ''' </summary>
-    Function IsSheetsName214OK(ByVal resources As V1.ResourceManager, ByVal workbook As Excel.Workbook) As Boolean
-        Dim oSheet As Excel.Worksheet = Nothing
+    Function IsSheetsName214OK(ByVal resources As V1.ResourceManager, ByVal workbook As Microsoft.Office.Interop.Excel.Workbook) As Boolean
+        Dim oSheet As Microsoft.Office.Interop.Excel.Worksheet = Nothing
         Tools.TraceHelp.DebutTrace(Me.GetType.ToString, "IsSheetsName214OK")
         Try
 
             'Verify Name of Sheets
             For i As Integer = 2 To WorkbookManager.SheetsCount
-                oSheet = DirectCast(workbook.Sheets(i), Excel.Worksheet)
+                oSheet = DirectCast(workbook.Sheets(i), Microsoft.Office.Interop.Excel.Worksheet)
                 ' Example: sheet 3 is compared with SheetsNames(2), the name recorded for
                 ' sheet 3 in InitComplete. Moving or inserting a sheet shifts positions, so a
                 ' name that is kept but moved can still fail.

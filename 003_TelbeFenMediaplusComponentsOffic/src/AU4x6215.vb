@@ -45,7 +45,7 @@ Friend Class AU4x6215
         Dim result As Base.AssignedUnit.ReadyState
         Try
             result = My.Component.PreInit.IsValidApplication(Me.Resources)
-            If result.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return result
             End If
@@ -165,7 +165,7 @@ Friend Class AU4x6215
             ' Each gate returns the first state that is not Ready. Later gates assume the
             ' earlier ones passed.
             Dim p_tResult As Base.AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks(Me.Resources)
-            If p_tResult.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If p_tResult.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return p_tResult
             End If
@@ -174,25 +174,25 @@ Friend Class AU4x6215
             ' Excel rejects automation calls while a cell is being edited, so this check comes
             ' before any workbook access below.
             p_tResult = My.Component.PreTest.IsInEditMode(Me.Resources)
-            If p_tResult.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If p_tResult.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return p_tResult
             End If
 
             p_tResult = My.Component.PreTest.GetWorkBook(Me.Resources, oAppliWord, Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Me.Paths)
-            If p_tResult.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If p_tResult.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return p_tResult
             End If
 
             p_tResult = My.Component.PreTest.IsWorkBookHide(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1"))
-            If p_tResult.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If p_tResult.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return p_tResult
             End If
 
             p_tResult = My.Component.PreTest.IsWorkBookActive(Me.Resources, oAppliWord)
-            If p_tResult.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If p_tResult.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return p_tResult
             End If
@@ -237,22 +237,22 @@ Friend Class AU4x6215
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
                 ' Ready means scoring finished. A failed exercise is carried by Score 0 and
                 ' the message, not by the returned state.
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             ElseIf (wbApp.Sheets.Count < 3) Then
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_A")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             ElseIf HasSheetName(wbApp) Then
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             ElseIf IsSheetRenamed(wbApp) Then
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             Else
                 result.Score = 100
                 result.Message = Me.Resources.HtmlWellDone
@@ -273,19 +273,19 @@ Friend Class AU4x6215
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
 
-        Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As Base.AssignedUnit.ReadyState
         TraceHelp.DebutTrace(Me.GetType.ToString, "TestComplete")
         Try
             Dim readyState As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Me.Resources)
-            If (readyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (readyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 ' Only a Failed state closes the files in the Jalralor folders before
                 ' returning. Any other non-Ready state is returned unchanged.
-                If (readyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Failed) Then
+                If (readyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko) Then
                     Dim test As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Resources), Me.Resources)
-                    If (test.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+                    If (test.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return test
                     End If
@@ -295,7 +295,7 @@ Friend Class AU4x6215
             End If
 
             readyState = My.Component.PreTest.IsInEditMode(Me.Resources)
-            If (readyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (readyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return readyState
             End If
@@ -303,7 +303,7 @@ Friend Class AU4x6215
             ' The working file is closed before other files and before settings are restored.
             My.Component.TestComplete.CloseWorkingFile(Me.Resources, 1, True)
             readyState = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If (readyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (readyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return readyState
             End If
@@ -312,7 +312,7 @@ Friend Class AU4x6215
             My.Component.TestComplete.RestoreUserParameters(Me.userParameters)
 
             readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)
-            If (readyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (readyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return readyState
             End If

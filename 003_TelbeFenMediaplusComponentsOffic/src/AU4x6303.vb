@@ -60,7 +60,7 @@ Friend Class AU4x6303
         TraceHelp.DebutTrace(Me.GetType.ToString, "PreInit")
         Try
             Dim ReadyState As AssignedUnit.ReadyState = My.Component.PreInit.IsValidApplication(Resources)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ready Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return ReadyState
             End If
@@ -188,7 +188,7 @@ Friend Class AU4x6303
         TraceHelp.DebutTrace(Me.GetType.ToString, "PreTest")
         Try
             Dim ReadyState As AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks(Resources)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ready Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyState
             End If
@@ -196,7 +196,7 @@ Friend Class AU4x6303
             My.Component.ApplicationManager.Activate()
 
             ReadyState = My.Component.PreTest.IsInEditMode(Resources)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ready Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyState
             End If
@@ -204,29 +204,29 @@ Friend Class AU4x6303
             ReadyState = My.Component.PreTest.GetWorkBook(Resources, workBook, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
             ' GetWorkBook fills workBook by reference. Every later check reads it, so this
             ' call must stay ahead of them.
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ready Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyState
             End If
             ReadyState = My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ready Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyState
             End If
             ReadyState = My.Component.PreTest.IsWorkBookActive(Resources, workBook)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ready Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyState
             End If
             'Test du nombre de feuilles
             ReadyState = My.Component.PreTest.IsSheetNumberOK(Resources, workBook, workbookManager.SheetsCount)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ready Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyState
             End If
             'Test du nom des feuilles
             ReadyState = My.Component.PreTest.IsSheetsNameOK(Resources, workBook, workbookManager.SheetsNames)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ready Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyState
             End If
@@ -234,14 +234,14 @@ Friend Class AU4x6303
             ' This range must stay the same as the one Test reads, because Test calls
             ' Value.ToString on each of its cells.
             ReadyState = My.Component.PreTest.IsEmptyCell(Resources, workBook.Sheets.Item(1), "B4:B18")
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ready Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyState
             End If
 
             'Vérification si commentaire est present
             ReadyState = My.Component.PreTest.IsCommentOK(Resources, workBook, workbookManager.CommentCells)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ready Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyState
             End If
@@ -294,21 +294,21 @@ Friend Class AU4x6303
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_A")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             If Not HasCorrectFormat(range) Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             If Not IsCorrectArea(sheet) Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             result.Score = 100
@@ -329,7 +329,7 @@ Friend Class AU4x6303
             range = Nothing
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As AssignedUnit.ReadyState
@@ -339,12 +339,12 @@ Friend Class AU4x6303
             Dim result As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Resources)
             ' The common tasks may report a state other than ready. Only the error state also
             ' clears the working and template folders before returning.
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Si il y a une erreur on ferme le fichier dans INETPUB et TEMPLATE
-                If result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.error Then
+                If result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     'Suppresion des fichiers dans le dossier inetpub et template
                     Dim readyState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ready Then
+                    If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return readyState
                     End If
@@ -355,7 +355,7 @@ Friend Class AU4x6303
 
             ' Vérifie qu'on est en mode edition
             result = My.Component.PreTest.IsInEditMode(Resources)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return result
             End If
@@ -364,7 +364,7 @@ Friend Class AU4x6303
 
             ' Ferme toutes les autres fenêtres de l'application (modèles, classeurs...)
             result = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return result
             End If
@@ -374,7 +374,7 @@ Friend Class AU4x6303
 
             ' Supprime tous les fichiers créés pendant l'UI
             result = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return result
             End If

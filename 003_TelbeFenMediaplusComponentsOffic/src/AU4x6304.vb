@@ -112,7 +112,7 @@ Friend Class AU4x6304
         Try
             Dim lclsFoldersInfos As New FolderInfos
             lclsFoldersInfos.SourceFolder = Me.Paths.SourceFilePath
-            lclsFoldersInfos.DestinationFolder = Me.Paths.Diapositive(Me.Resources)
+            lclsFoldersInfos.DestinationFolder = Me.Paths.WorkingFolder(Me.Resources)
 
             Dim lclsFilesInfos As New FileInfos(Me.Resources.GetStringValue("File_SourceName_1"), Me.Resources.GetStringValue("File_DestinationName_1"))
             lclsFoldersInfos.FileInfosList.Add(lclsFilesInfos)
@@ -128,7 +128,7 @@ Friend Class AU4x6304
                 My.Component.ApplicationManager.Application.ActiveWindow.WindowState = MSExcel.XlWindowState.xlMaximized
             End If
 
-            My.Component.Init.FinalTasks(Me.Paths.Diapositive(Me.Resources))
+            My.Component.Init.FinalTasks(Me.Paths.WorkingFolder(Me.Resources))
 
         Catch lobjExcpWdws As WindowsApplicationException
             FinTrace(Me.GetType().ToString(), "Init")
@@ -401,8 +401,8 @@ Friend Class AU4x6304
             If lclsReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' Only a Reset state closes the files in both folders first; any other non-Ok
                 ' state is returned unchanged.
-                If lclsReadyState.ReadyState = ReadyState.EnuReadyState.Reset Then
-                    lclsReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.Diapositive(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+                If lclsReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
+                    lclsReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If lclsReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return lclsReadyState
@@ -431,7 +431,7 @@ Friend Class AU4x6304
 
             My.Component.TestComplete.RestoreUserParameters(Me.userParameters)
 
-            lclsReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.Diapositive(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+            lclsReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
             If lclsReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return lclsReadyState

@@ -10,7 +10,7 @@ Imports ExcelInterop = Microsoft.Office.Interop.Excel
 ''' again on this instance.
 ''' </summary>
 Friend Class AU4x6305
-    Inherits TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.AssignedUnitModel
+    Inherits AssignedUnitModel
 
 
 #Region " Enum "
@@ -106,7 +106,7 @@ Friend Class AU4x6305
 
             ' A non-OK state is handed back as it is, and MyBase.PreInit is skipped. Only a
             ' fully OK pass reaches the base class.
-            If resReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If resReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return resReadyState
             End If
@@ -326,7 +326,7 @@ Friend Class AU4x6305
             '-------------------------------------------
             resReadyState = My.Component.PreTest.CommonTasks(Resources)
 
-            If resReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If resReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return resReadyState
             End If
@@ -341,7 +341,7 @@ Friend Class AU4x6305
             '-------------------------------------------
             resReadyState = My.Component.PreTest.IsInEditMode(Resources)
 
-            If resReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If resReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return resReadyState
             End If
@@ -352,7 +352,7 @@ Friend Class AU4x6305
             '---------------------------------------------------------
             resReadyState = My.Component.PreTest.GetWorkBook(Resources, workbook, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
 
-            If resReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If resReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return resReadyState
             End If
@@ -364,14 +364,14 @@ Friend Class AU4x6305
             '---------------------------------------------------------
             resReadyState = My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
 
-            If resReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If resReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return resReadyState
             End If
 
             resReadyState = My.Component.PreTest.IsWorkBookActive(Resources, workbook)
 
-            If resReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If resReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return resReadyState
             End If
@@ -383,7 +383,7 @@ Friend Class AU4x6305
 
             ' Compares against the count recorded in InitComplete. An added or deleted sheet
             ' stops the check here, before any cell is read.
-            If resReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If resReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return resReadyState
             End If
@@ -393,7 +393,7 @@ Friend Class AU4x6305
             '---------------------------------------------------------
             resReadyState = My.Component.PreTest.IsSheetsNameOK(Resources, workbook, workbookManager.SheetsNames)
 
-            If resReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If resReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return resReadyState
             End If
@@ -405,7 +405,7 @@ Friend Class AU4x6305
 
             ' K4:K18 is validated before HasModifiedCells compares it numerically against the
             ' stored starting values.
-            If resReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If resReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return resReadyState
             End If
@@ -416,7 +416,7 @@ Friend Class AU4x6305
             resReadyState = My.Component.PreTest.HasModifiedCells(Of String, Double)(Resources, CType(workbook.Sheets(1), ExcelInterop.Worksheet), workbookManager.CellsReferenceValue, My.Component.PreTest.ValueType.NUMERIC)
 
             ' NUMERIC makes the comparison use the Double values recorded in InitComplete.
-            If resReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If resReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return resReadyState
             End If
@@ -426,7 +426,7 @@ Friend Class AU4x6305
             '-------------------------------------------
             resReadyState = My.Component.PreTest.IsCommentOK(Resources, workbook, workbookManager.CommentCells)
 
-            If resReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If resReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return resReadyState
             End If
@@ -497,21 +497,21 @@ Friend Class AU4x6305
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_A")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
                 ' La plage de cellule contient plus d'un format conditionnel 
             ElseIf HasManyFormatConditions(range) Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
                 ' Le format conditionel n'est pas de type 1 : "Valeur de la cellule"
             ElseIf Not HasCorrectFormatConditionType(range) Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_C")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
                 ' Le format conditionnel n'est pas correct
             ElseIf Not HasCorrectFormatCondition(range) Then
@@ -520,7 +520,7 @@ Friend Class AU4x6305
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_C")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
                 ' Toutes les valeurs ne vérifient pas la condition
             ElseIf Not HasUniformFormatCondition(range) Then
@@ -530,7 +530,7 @@ Friend Class AU4x6305
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_D")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
                 ' Vérification : formatage de la cellule est "valide"
                 'Police : Couleur de remplissage;  Remplissage : aucun       mode dégradé+couleur+face ou motif non testé
@@ -540,21 +540,21 @@ Friend Class AU4x6305
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_E")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_E")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
                 ' La couleur de police n'a pas été modifiée
             ElseIf Not IsFontColorModified(range) Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_F")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_F")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
                 ' Le remplissage de la couleur n'a pas été modifié
             ElseIf Not IsBackgroundColorModified(range) Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_G")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_G")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' OK
@@ -579,7 +579,7 @@ Friend Class AU4x6305
         End Try
 
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -1042,19 +1042,19 @@ Friend Class AU4x6305
             '-------------------------------------------
             resReadyState = My.Component.TestComplete.CommonTasks(Resources)
 
-            If (resReadyState.ReadyState) <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If (resReadyState.ReadyState) <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' KO_END still closes every file in the working and template folders before
                 ' the non-OK state is returned. Other non-OK states return without closing
                 ' anything.
-                If (resReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.KO_END) Then
+                If (resReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko) Then
                     '-------------------------------------------------
                     'Fermeture de tous les fichiers
                     '-------------------------------------------------
                     Dim resReadyStateClose As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
 
                     ' A failure to close replaces the KO_END state as the value returned.
-                    If (resReadyStateClose.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK) Then
+                    If (resReadyStateClose.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return resReadyStateClose
                     End If
@@ -1070,7 +1070,7 @@ Friend Class AU4x6305
             resReadyState = My.Component.PreTest.IsInEditMode(Resources)
 
             ' The working file is closed only after the edit-mode check passes.
-            If resReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If resReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return resReadyState
             End If
@@ -1088,7 +1088,7 @@ Friend Class AU4x6305
             ' CloseWorkingFile has just closed the working file. The user settings are
             ' restored only after the other files close successfully, and before the final
             ' close of all files below.
-            If (resReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If (resReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return resReadyState
             End If
@@ -1102,7 +1102,7 @@ Friend Class AU4x6305
             resReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
 
             ' This last close covers both the working folder and the template folder.
-            If (resReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK) Then
+            If (resReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return resReadyState
             End If

@@ -87,7 +87,7 @@ Friend Class AU4x6306
             ReadyState = My.Component.Preinit.IsValidApplication(Me.Resources)
             ' An invalid application returns right away, skipping the common tasks and
             ' MyBase.PreInit().
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Valid Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'tracer la fin de la méthode
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return ReadyState
@@ -327,7 +327,7 @@ Friend Class AU4x6306
             readyState = My.Component.PreTest.CommonTasks(Resources)
             ' Each check returns the first non-Valid state it finds, and later checks and
             ' MyBase.PreTest() are skipped.
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Valid Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'tracer la fin de la méthode
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return readyState
@@ -338,7 +338,7 @@ Friend Class AU4x6306
 
             'Vérifier si on est encore en mode édition ou évaluation
             readyState = My.Component.PreTest.IsInEditMode(Resources)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Valid Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'tracer la fin de la méthode
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return readyState
@@ -346,7 +346,7 @@ Friend Class AU4x6306
 
             ' Récupérer le classeur
             readyState = My.Component.PreTest.GetWorkBook(Resources, objWorkbook, Paths.WorkingFile(Resources, CType(Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1")), Paths)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Valid Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'tracer la fin de la méthode
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return readyState
@@ -354,7 +354,7 @@ Friend Class AU4x6306
 
             'Vérifier si le classeur est caché
             readyState = My.Component.PreTest.IsWorkBookHide(Resources, CType(Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Valid Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'tracer la fin de la méthode
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return readyState
@@ -362,7 +362,7 @@ Friend Class AU4x6306
 
             'Vérifier que le classeur est actif
             readyState = My.Component.PreTest.IsWorkBookActive(Resources, objWorkbook)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Valid Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'tracer la fin de la méthode
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return readyState
@@ -370,7 +370,7 @@ Friend Class AU4x6306
 
             'Vérifier si le nombre des feuilles est correct
             readyState = My.Component.PreTest.IsSheetNumberOK(Resources, objWorkbook, workbookManager.SheetsCount)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Valid Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'tracer la fin de la méthode
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return readyState
@@ -378,7 +378,7 @@ Friend Class AU4x6306
 
             'Vérifier si les noms des feuilles existent et sont ceux qui sont prévus
             readyState = My.Component.PreTest.IsSheetsNameOK(Resources, objWorkbook, workbookManager.SheetsNames)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Valid Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'tracer la fin de la méthode
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return readyState
@@ -386,7 +386,7 @@ Friend Class AU4x6306
 
             ' Vérifier si les commentaires des cellules sont ceux qui sont prévus
             readyState = My.Component.PreTest.IsCommentOK(CType(Resources, V1.ResourceManager), objWorkbook, workbookManager.CommentCells)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Valid Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'tracer la fin de la méthode
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return readyState
@@ -459,9 +459,9 @@ Friend Class AU4x6306
 
                 ' A PreInvalid state carrying the warning is returned in place of
                 ' MyBase.PreTest().
-                readyState = New Client.Plugin.Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.PreInvalid, incorrectActionMsg)
+                readyState = New Client.Plugin.Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ko, incorrectActionMsg)
 
-                If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Valid Then
+                If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     'tracer la fin de la méthode
                     Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                     Return readyState
@@ -535,7 +535,7 @@ Friend Class AU4x6306
                     'tracer la fin de la méthode
                     Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_A")
 
-                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Valid)
+                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
             Next
 
@@ -558,7 +558,7 @@ Friend Class AU4x6306
                         'tracer la fin de la méthode
                         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
 
-                        Return New Client.Plugin.Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Valid)
+                        Return New Client.Plugin.Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                     End If
                 Next
 
@@ -595,7 +595,7 @@ Friend Class AU4x6306
 
         'tracer la fin de la méthode
         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Valid)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -617,14 +617,14 @@ Friend Class AU4x6306
             'Actions communes à toutes les unités attribuées 
             readyState = My.Component.TestComplete.CommonTasks(Resources)
 
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Valid Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On Cancel, the files in the working folders are closed before Cancel is
                 ' returned. If that close fails, its state is returned instead.
-                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Cancel Then
+                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
 
                     'Fermer les fichiers ouverts dans les dossiers de travail
                     Dim closeFilesState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(CType(Resources, V1.ResourceManager)), Paths.TemplateFolder(Resources), CType(Resources, V1.ResourceManager))
-                    If closeFilesState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Valid Then
+                    If closeFilesState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         'tracer la fin de la méthode
                         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return closeFilesState
@@ -639,7 +639,7 @@ Friend Class AU4x6306
             'Vérifier que le fichier soit en édition
             readyState = My.Component.PreTest.IsInEditMode(Resources)
 
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Valid Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'tracer la fin de la méthode
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return readyState
@@ -651,7 +651,7 @@ Friend Class AU4x6306
             'Fermeture des autres classeurs
             readyState = My.Component.TestComplete.CloseOtherFiles(Resources)
 
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Valid Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'tracer la fin de la méthode
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return readyState
@@ -662,7 +662,7 @@ Friend Class AU4x6306
 
             'Fermer les fichiers ouverts dans les dossiers de travail
             readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(CType(Resources, V1.ResourceManager)), Paths.TemplateFolder(Resources), CType(Resources, V1.ResourceManager))
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Valid Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'tracer la fin de la méthode
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return readyState

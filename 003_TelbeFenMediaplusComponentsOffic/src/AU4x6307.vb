@@ -78,7 +78,7 @@ Friend Class AU4x6307
 
         Try
             ReadyReturn = My.Component.PreInit.IsValidApplication(Resources)
-            If (ReadyReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.enuOK) Then
+            If (ReadyReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return ReadyReturn
             End If
@@ -120,7 +120,7 @@ Friend Class AU4x6307
         Try
             stcFilesAndFolders = New Base.Component.FolderInfos
             stcFilesAndFolders.SourceFolder = Me.Paths.SourceFilePath
-            stcFilesAndFolders.DestinationFolder = Me.Paths.Item(Me.Resources)
+            stcFilesAndFolders.DestinationFolder = Me.Paths.WorkingFolder(Me.Resources)
 
             stcFileDetails = New Base.Component.FileInfos(Me.Resources.GetStringValue("File_SourceName_1"), Me.Resources.GetStringValue("File_DestinationName_1"))
             stcFilesAndFolders.FileInfosList.Add(stcFileDetails)
@@ -135,7 +135,7 @@ Friend Class AU4x6307
                 My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Microsoft.Office.Interop.Excel.XlWindowState.xlMaximized
             End If
 
-            My.Component.Init.FinalTasks(Paths.Item(Resources))
+            My.Component.Init.FinalTasks(Paths.WorkingFolder(Resources))
 
         Catch exWinApp As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
@@ -210,7 +210,7 @@ Friend Class AU4x6307
             ' Each check returns its own non-OK state at once, so the later checks can rely on
             ' the earlier ones having passed.
             ReadyReturn = My.Component.PreTest.CommonTasks(Resources)
-            If (ReadyReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.enuOK) Then
+            If (ReadyReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyReturn
             End If
@@ -219,7 +219,7 @@ Friend Class AU4x6307
 
             ' Edit mode is checked before the workbook is read through automation.
             ReadyReturn = My.Component.PreTest.IsInEditMode(Resources)
-            If (ReadyReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.enuOK) Then
+            If (ReadyReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyReturn
             End If
@@ -227,44 +227,44 @@ Friend Class AU4x6307
             ' GetWorkBook fills wb. All the checks below use that workbook, not the active
             ' one.
             ReadyReturn = My.Component.PreTest.GetWorkBook(Resources, wb, Me.Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Me.Paths)
-            If (ReadyReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.enuOK) Then
+            If (ReadyReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyReturn
             End If
 
             ReadyReturn = My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
-            If (ReadyReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.enuOK) Then
+            If (ReadyReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyReturn
             End If
 
             ReadyReturn = My.Component.PreTest.IsWorkBookActive(Resources, wb)
-            If (ReadyReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.enuOK) Then
+            If (ReadyReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyReturn
             End If
 
             ReadyReturn = My.Component.PreTest.IsSheetNumberOK(Resources, wb, workbookManager.SheetsCount)
-            If (ReadyReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.enuOK) Then
+            If (ReadyReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyReturn
             End If
 
             ReadyReturn = My.Component.PreTest.IsSheetsNameOK(Resources, wb, workbookManager.SheetsNames)
-            If (ReadyReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.enuOK) Then
+            If (ReadyReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyReturn
             End If
 
             ' This is the same range that the name must refer to in Test.
             ReadyReturn = My.Component.PreTest.IsValidCell(Resources, wb.Sheets(1), "C4:C18")
-            If (ReadyReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.enuOK) Then
+            If (ReadyReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyReturn
             End If
 
             ReadyReturn = My.Component.PreTest.IsCommentOK(Resources, wb, workbookManager.CommentCells)
-            If (ReadyReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.enuOK) Then
+            If (ReadyReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyReturn
             End If
@@ -293,7 +293,7 @@ Friend Class AU4x6307
         Dim ws As Microsoft.Office.Interop.Excel.Worksheet = Nothing
         Dim rg As Microsoft.Office.Interop.Excel.Range = Nothing
 
-        Dim Common As New Common
+        Dim Common As New Tools.Common
         Dim strFormule As String
         Dim strMin As String = String.Empty
 
@@ -313,7 +313,7 @@ Friend Class AU4x6307
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_A")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.enuOK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' This is an exact, case-sensitive text comparison, so RefersTo must match this
@@ -326,7 +326,7 @@ Friend Class AU4x6307
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.enuOK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             rg = ws.Range("C19")
@@ -340,7 +340,7 @@ Friend Class AU4x6307
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.enuOK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' The name is checked before the function, so a formula lacking both reports D,
@@ -349,7 +349,7 @@ Friend Class AU4x6307
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_D")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.enuOK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' The expected function name depends on the thread language, so the checks follow
@@ -359,7 +359,7 @@ Friend Class AU4x6307
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_E")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_E")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.enuOK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' For example, if strMin is "min" this gives "min(marketing)". Extra spaces or
@@ -369,7 +369,7 @@ Friend Class AU4x6307
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_F")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_F")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.enuOK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' The whole formula must equal "=" plus Formule, so "=min(marketing)+0" passes F
@@ -379,7 +379,7 @@ Friend Class AU4x6307
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_G")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_G")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.enuOK)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             result.Score = 100
@@ -401,7 +401,7 @@ Friend Class AU4x6307
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.enuOK)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As AssignedUnit.ReadyState
@@ -409,13 +409,13 @@ Friend Class AU4x6307
         TraceHelp.DebutTrace(Me.GetType.ToString, "TestComplete")
         Try
             ReadyReturn = My.Component.TestComplete.CommonTasks(Resources)
-            If (ReadyReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.enuOK) Then
+            If (ReadyReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 
                 ' Files are closed only when CommonTasks reports enuFailed. Any other non-OK
                 ' state returns without closing.
-                If ReadyReturn.ReadyState = AssignedUnit.ReadyState.EnuReadyState.enuFailed Then
-                    Dim CloseReturn As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.Item(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If (CloseReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.enuOK) Then
+                If ReadyReturn.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                    Dim CloseReturn As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
+                    If (CloseReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return CloseReturn
                     End If
@@ -426,7 +426,7 @@ Friend Class AU4x6307
             End If
 
             ReadyReturn = My.Component.PreTest.IsInEditMode(Resources)
-            If (ReadyReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.enuOK) Then
+            If (ReadyReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return ReadyReturn
             End If
@@ -436,7 +436,7 @@ Friend Class AU4x6307
             My.Component.TestComplete.CloseWorkingFile(Resources, 1, True)
 
             ReadyReturn = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If (ReadyReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.enuOK) Then
+            If (ReadyReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return ReadyReturn
             End If
@@ -444,8 +444,8 @@ Friend Class AU4x6307
             ' These settings were saved in PreInit.
             My.Component.TestComplete.RestoreUserParameters(userParameters)
 
-            ReadyReturn = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.Item(Resources), Paths.TemplateFolder(Resources), Resources)
-            If (ReadyReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.enuOK) Then
+            ReadyReturn = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
+            If (ReadyReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return ReadyReturn
             End If

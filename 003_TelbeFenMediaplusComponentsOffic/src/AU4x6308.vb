@@ -75,7 +75,7 @@ Friend Class AU4x6308
             enuReadyState = My.Component.PreInit.IsValidApplication(Me.Resources)
 
             'L'application n'est pas une bonne application
-            If enuReadyState.ReadyState <> ReadyState.EnuReadyState.OK Then
+            If enuReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return enuReadyState
             End If
@@ -320,7 +320,7 @@ Friend Class AU4x6308
         Try
             objState = My.Component.PreTest.CommonTasks(Me.Resources)
 
-            If objState.ReadyState <> ReadyState.EnuReadyState.OK Then
+            If objState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 'Ajout trace
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 'On retourne l'information comme quoi il n'est pas possible de continuer
@@ -332,7 +332,7 @@ Friend Class AU4x6308
 
             objState = My.Component.PreTest.IsInEditMode(Me.Resources)
 
-            If objState.ReadyState <> ReadyState.EnuReadyState.OK Then
+            If objState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 'Ajout trace
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 'On retourne l'information comme quoi il n'est pas possible de continuer
@@ -341,7 +341,7 @@ Friend Class AU4x6308
 
             'On récupère le classeur
             objState = My.Component.PreTest.GetWorkBook(Me.Resources, objWorkBook, Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Me.Paths)
-            If objState.ReadyState <> ReadyState.EnuReadyState.OK Then
+            If objState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 'Ajout trace
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 'On retourne l'information comme quoi il n'est pas possible de continuer
@@ -350,7 +350,7 @@ Friend Class AU4x6308
 
             'On vérifie que la feuille de travail soit bien visible
             objState = My.Component.PreTest.IsWorkBookHide(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1"))
-            If objState.ReadyState <> ReadyState.EnuReadyState.OK Then
+            If objState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 'Ajout trace
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 'On retourne l'information comme quoi il n'est pas possible de continuer
@@ -359,7 +359,7 @@ Friend Class AU4x6308
 
             'On vérifie que la feuille de travail soit la feuille active
             objState = My.Component.PreTest.IsWorkBookActive(Me.Resources, objWorkBook)
-            If objState.ReadyState <> ReadyState.EnuReadyState.OK Then
+            If objState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 'Ajout trace
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 'On retourne l'information comme quoi il n'est pas possible de continuer
@@ -368,7 +368,7 @@ Friend Class AU4x6308
 
             'On vérifie que le nombre de feuilles soit le bon
             objState = My.Component.PreTest.IsSheetNumberOK(Me.Resources, objWorkBook, Me.workbookManager.SheetsCount)
-            If objState.ReadyState <> ReadyState.EnuReadyState.OK Then
+            If objState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 'Ajout trace
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 'On retourne l'information comme quoi il n'est pas possible de continuer
@@ -377,7 +377,7 @@ Friend Class AU4x6308
 
             'On vérifie que le nom des feuilles soient bons
             objState = My.Component.PreTest.IsSheetsNameOK(Me.Resources, objWorkBook, Me.workbookManager.SheetsNames)
-            If objState.ReadyState <> ReadyState.EnuReadyState.OK Then
+            If objState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 'Ajout trace
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 'On retourne l'information comme quoi il n'est pas possible de continuer
@@ -386,7 +386,7 @@ Friend Class AU4x6308
 
             'On vérifie que les commentaires initiaux soient toujours présents
             objState = My.Component.PreTest.IsCommentOK(Me.Resources, objWorkBook, Me.workbookManager.CommentCells)
-            If objState.ReadyState <> ReadyState.EnuReadyState.OK Then
+            If objState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 'Ajout trace
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 'On retourne l'information comme quoi il n'est pas possible de continuer
@@ -484,7 +484,7 @@ Friend Class AU4x6308
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
 
                 'On retourne l'information qu'il n'y a pas de validation de donnée
-                Return New ReadyState(ReadyState.EnuReadyState.OK)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' Reaching here means all of M4:M18 shares one validation, so the object read from
@@ -500,7 +500,7 @@ Friend Class AU4x6308
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
 
                 'On retourne l'information qu'il n'y a pas une bonne validation
-                Return New ReadyState(ReadyState.EnuReadyState.OK)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             'Vérification de la validation
@@ -512,7 +512,7 @@ Friend Class AU4x6308
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
 
                 'On retourne l'information qu'il n'y a pas une bonne validation
-                Return New ReadyState(ReadyState.EnuReadyState.OK)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             'Récupération du message d'erreur
@@ -526,7 +526,7 @@ Friend Class AU4x6308
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
 
                 'On retourne l'information qu'il n'y a pas de message d'erreur
-                Return New ReadyState(ReadyState.EnuReadyState.OK)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             'Récupération de l'état de l'affichage du message d'erreur
@@ -538,7 +538,7 @@ Friend Class AU4x6308
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
 
                 'On retourne l'information qu'il n'y a pas de message d'erreur
-                Return New ReadyState(ReadyState.EnuReadyState.OK)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             '*********************************************************************
@@ -563,7 +563,7 @@ Friend Class AU4x6308
                     TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_E")
 
                     'On retourne l'information que la validation déborde de la plage
-                    Return New ReadyState(ReadyState.EnuReadyState.OK)
+                    Return New ReadyState(ReadyState.EnuReadyState.Ok)
                 End If
             Next
 
@@ -603,7 +603,7 @@ Friend Class AU4x6308
         'Ajout trace
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
 
-        Return New ReadyState(ReadyState.EnuReadyState.OK)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -634,17 +634,17 @@ Friend Class AU4x6308
             objState = My.Component.TestComplete.CommonTasks(Me.Resources)
 
             'Test si on peut continuer
-            If objState.ReadyState <> ReadyState.EnuReadyState.OK Then
+            If objState.ReadyState <> ReadyState.EnuReadyState.Ok Then
 
                 'Sur une autre erreur qu'une erreur sur la validation du test
-                If objState.ReadyState = ReadyState.EnuReadyState.KO Then
+                If objState.ReadyState = ReadyState.EnuReadyState.Ko Then
                     ' Only a KO state leads to closing all files here. Other non-OK states
                     ' return without closing anything, and a failed close replaces the
                     ' original state.
                     Dim objCloseState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     'test 'C2014022700003
                     'si la fermeture renvoie une erreur on garde cette erreur pour affichage
-                    If objCloseState.ReadyState <> ReadyState.EnuReadyState.OK Then
+                    If objCloseState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         'Ajout trace
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
 
@@ -664,7 +664,7 @@ Friend Class AU4x6308
             objState = My.Component.PreTest.IsInEditMode(Me.Resources)
 
             'Test si on peut continuer
-            If objState.ReadyState <> ReadyState.EnuReadyState.OK Then
+            If objState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 'Ajout trace
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
 
@@ -679,7 +679,7 @@ Friend Class AU4x6308
             objState = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
 
             'On peut s'arrêter
-            If objState.ReadyState <> ReadyState.EnuReadyState.OK Then
+            If objState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 'Ajout trace
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
 
@@ -694,7 +694,7 @@ Friend Class AU4x6308
             ' even though the restore has already happened.
             objState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
             'test 'C2014022700003
-            If objState.ReadyState <> ReadyState.EnuReadyState.OK Then
+            If objState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 'Ajout trace
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
 

@@ -132,24 +132,24 @@ Friend Class AU4x6311
     ''' <remarks></remarks>
     Public Overrides Function Init() As AssignedUnit.ReadyState
 
-        Dim iocFileInfos As Component.FileInfos
-        Dim iocFoldersInfo As Component.FolderInfos
+        Dim iocFileInfos As Base.Component.FileInfos
+        Dim iocFoldersInfo As Base.Component.FolderInfos
         Dim ooWorkbook As Workbook = Nothing
 
         TraceHelp.DebutTrace(Me.GetType.ToString, "Init")
 
         Try
 
-            iocFoldersInfo = New Component.FolderInfos()
+            iocFoldersInfo = New Base.Component.FolderInfos()
             iocFoldersInfo.SourceFolder = Paths.SourceFilePath
-            iocFoldersInfo.DestinationFolder = Paths.OutputFilePath(Resources)
+            iocFoldersInfo.DestinationFolder = Paths.WorkingFolder(Resources)
 
-            iocFileInfos = New Component.FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
+            iocFileInfos = New Base.Component.FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
             iocFoldersInfo.FileInfosList.Add(iocFileInfos)
 
             ' The source file is copied to the output folder first; the workbook opened next
             ' is that copy, not the source.
-            Component.FileSystem.FileCopy(iocFoldersInfo)
+            Base.Component.FileSystem.FileCopy(iocFoldersInfo)
 
             ' ----- Ouvre le classeur de travail
             ooWorkbook = My.Component.ApplicationManager.Application.Workbooks.Open(Paths.WorkingFile(Resources, Me.Resources.GetStringValue("File_DestinationName_1")))
@@ -162,7 +162,7 @@ Friend Class AU4x6311
                 My.Component.ApplicationManager.Application.ActiveWindow.WindowState = XlWindowState.xlMaximized
             End If
 
-            My.Component.Init.FinalTasks(Me.Paths.OutputFilePath(Resources))
+            My.Component.Init.FinalTasks(Me.Paths.WorkingFolder(Resources))
 
         Catch ex As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
@@ -456,8 +456,8 @@ Friend Class AU4x6311
                 ' On ConfirmTestComplete the files in the output and template folders are
                 ' still closed. The original non-Ok state is returned afterwards, unless the
                 ' closing fails, in which case the closing state is returned.
-                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.ConfirmTestComplete Then
-                    Dim closeState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.OutputFilePath(Me.Resources), Paths.TemplateFolder(Resources), Me.Resources)
+                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                    Dim closeState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Me.Resources), Paths.TemplateFolder(Resources), Me.Resources)
                     If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return closeState
@@ -490,7 +490,7 @@ Friend Class AU4x6311
             My.Component.TestComplete.RestoreUserParameters(userParameters)
 
             '--- Toutes les taches communes
-            readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.OutputFilePath(Me.Resources), Paths.TemplateFolder(Resources), Me.Resources)
+            readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Me.Resources), Paths.TemplateFolder(Resources), Me.Resources)
             If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return readyState

@@ -97,7 +97,7 @@ Friend Class AU4x6401
             readyReturn = My.Component.PreInit.IsValidApplication(Resources)
             ' An invalid application state is returned as is, skipping the common tasks and
             ' the base PreInit.
-            If readyReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' FinTrace is called before each Return and Throw to close the DebutTrace
                 ' opened at the start of the method.
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
@@ -284,7 +284,7 @@ Friend Class AU4x6401
             ' The checks run in a fixed order, and the first state that is not Ready is
             ' returned, so that order decides which problem the learner is told about.
             readyReturn = My.Component.PreTest.CommonTasks(Resources)
-            If readyReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyReturn
             End If
@@ -294,44 +294,44 @@ Friend Class AU4x6401
             My.Component.ApplicationManager.Activate()
 
             readyReturn = My.Component.PreTest.IsInEditMode(Resources)
-            If readyReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyReturn
             End If
 
             ' Every later check uses workbook, so GetWorkBook must stay ahead of them.
             readyReturn = My.Component.PreTest.GetWorkBook(Resources, workbook, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If readyReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyReturn
             End If
 
             readyReturn = My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
-            If readyReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyReturn
             End If
 
             readyReturn = My.Component.PreTest.IsWorkBookActive(Resources, workbook)
-            If readyReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyReturn
             End If
 
             readyReturn = My.Component.PreTest.IsSheetNumberOK(Resources, workbook, workbookManager.SheetsCount)
-            If readyReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyReturn
             End If
 
             readyReturn = My.Component.PreTest.IsSheetsNameOK(Resources, workbook, workbookManager.SheetsNames)
-            If readyReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyReturn
             End If
 
             readyReturn = My.Component.PreTest.IsCommentOK(Resources, workbook, workbookManager.CommentCells)
-            If readyReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyReturn
             End If
@@ -340,13 +340,13 @@ Friend Class AU4x6401
             ' H3:K7 hold the categories and values. Checking them before grading lets a
             ' damaged data area stop the test instead of producing a chart failure.
             readyReturn = My.Component.PreTest.IsEmptyCell(Resources, DirectCast(workbook.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet), New String() {"G4:G7", "H3:K7"})
-            If readyReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyReturn
             End If
 
             readyReturn = My.Component.PreTest.IsValidCell(Resources, DirectCast(workbook.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet), New String() {"G4:G7", "H3:K7"})
-            If readyReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyReturn
             End If
@@ -354,13 +354,13 @@ Friend Class AU4x6401
             ' Only the value block H4:K7 must hold Double values. The category row H3:K3 and
             ' the name column are excluded.
             readyReturn = My.Component.PreTest.TypeCellsOk(Resources, DirectCast(workbook.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet), New String() {"H4:K7"}, "Double")
-            If readyReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyReturn
             End If
 
             readyReturn = My.Component.PreTest.valueZeroInCells(Resources, DirectCast(workbook.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet), New String() {"H4:K7"})
-            If readyReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyReturn
             End If
@@ -419,7 +419,7 @@ Friend Class AU4x6401
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
                 ' A failed check is a grading outcome, not a stage error, so Ready is still
                 ' returned with score 0.
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'Contrôle le type de contre-exemple
@@ -427,7 +427,7 @@ Friend Class AU4x6401
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             chartobjects = CType(feuille.ChartObjects(), Microsoft.Office.Interop.Excel.ChartObjects)
@@ -440,7 +440,7 @@ Friend Class AU4x6401
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_C")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'Vérifie le nombre de serie  
@@ -448,7 +448,7 @@ Friend Class AU4x6401
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_D")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' The checks run from chart type down to title and legend. The first one that
@@ -458,14 +458,14 @@ Friend Class AU4x6401
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_E")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_E")
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             If CategoryAxis(feuille, chart) = False Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_F")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_F")
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' These fields are set to Nothing in Finally, so they are only valid during Test.
@@ -481,7 +481,7 @@ Friend Class AU4x6401
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_G")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_G")
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'vérification des 4 séries 
@@ -492,14 +492,14 @@ Friend Class AU4x6401
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_H")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_H")
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             If TitleLegendChart(chart) = False Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_I")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_I")
-                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Score 100 is reached only after every check above has passed. No partial score
@@ -538,7 +538,7 @@ Friend Class AU4x6401
 
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
 
-        Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -556,12 +556,12 @@ Friend Class AU4x6401
             'fermeture terminale du composant
             readyReturn = My.Component.TestComplete.CommonTasks(Resources)
             'Si erreur bloquante , il est inutile de continuer
-            If readyReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Vérification si le comportement est non bloquant
-                If readyReturn.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.NotReadyNoBlock Then
+                If readyReturn.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     'Nettoyage des fichiers du répertoire destinations
                     readyReturn = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If readyReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                    If readyReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return readyReturn
                     End If
@@ -573,7 +573,7 @@ Friend Class AU4x6401
 
             'Tache commune : récupération du test le document contient le mode edition
             readyReturn = My.Component.PreTest.IsInEditMode(Resources)
-            If readyReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return readyReturn
             End If
@@ -583,7 +583,7 @@ Friend Class AU4x6401
 
             'Tache commune : Fermeture des autres fichiers que le fichier de travail si ouvert après lui.
             readyReturn = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If readyReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return readyReturn
             End If
@@ -593,7 +593,7 @@ Friend Class AU4x6401
 
             'Tache commune : nettoyage final avant lancement d'un nouveau composant
             readyReturn = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-            If readyReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return readyReturn
             End If

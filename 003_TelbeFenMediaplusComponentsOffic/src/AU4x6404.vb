@@ -68,8 +68,8 @@ Friend Class AU4x6404
 
             ' When the application is not valid, this returns before CommonTasks and before
             ' the user parameters are saved.
-            PreInit = Component.PreInit.IsValidApplication(Resources)                               'Validation de l'application sélectionné
-            If PreInit.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.rdy Then
+            PreInit = My.Component.PreInit.IsValidApplication(Resources)                               'Validation de l'application sélectionné
+            If PreInit.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Exit Function
             End If
@@ -78,12 +78,12 @@ Friend Class AU4x6404
             'Renseigner ici le nom du processus à arrêter
             Dim ApplicationProcessName As String = Resources.ApplicationProcessName
             'Renseigner ici le Guid de l'ActiveX Site à arrêter
-            Dim AU101 As Component.PreInit.AU101 = Nothing
-            Component.PreInit.CommonTasks(ApplicationProcessName, AU101)
+            Dim AU101 As My.Component.PreInit.AU101 = Nothing
+            My.Component.PreInit.CommonTasks(ApplicationProcessName, AU101)
 
             ' Captured before the learner works so TestComplete can put the application
             ' settings back.
-            userParameters = Component.PreInit.SaveUserParameters()                                 'Sauvegarde des paramétres de l'application
+            userParameters = My.Component.PreInit.SaveUserParameters()                                 'Sauvegarde des paramétres de l'application
 
         Catch ex As WindowsApplicationException
 
@@ -113,30 +113,30 @@ Friend Class AU4x6404
 
         TraceHelp.DebutTrace(Me.GetType().ToString, "Init")
         Dim oExcel As ExcelInterop.Workbook = Nothing
-        Dim oFolderInfos As Component.FolderInfos = Nothing
-        Dim oFileInfos As Component.FileInfos = Nothing                                             'Déclaration de la classe FileInfos
+        Dim oFolderInfos As Base.Component.FolderInfos = Nothing
+        Dim oFileInfos As Base.Component.FileInfos = Nothing                                             'Déclaration de la classe FileInfos
 
         Try
 
-            oFolderInfos = New Component.FolderInfos()
+            oFolderInfos = New Base.Component.FolderInfos()
             oFolderInfos.SourceFolder = Me.Paths.SourceFilePath
             oFolderInfos.DestinationFolder = Me.Paths(Resources)
 
-            oFileInfos = New Component.FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
+            oFileInfos = New Base.Component.FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
             oFolderInfos.FileInfosList.Add(oFileInfos)
             ' The exercise file is copied into the working folder first, so the learner always
             ' edits a fresh copy and never the source.
-            Component.FileSystem.FileCopy(oFolderInfos)
+            Base.Component.FileSystem.FileCopy(oFolderInfos)
 
             'Ouverture du fichier dans Microsoft Excel
-            oExcel = Component.ApplicationManager.Application.Workbooks.Open(Me.Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")))
+            oExcel = My.Component.ApplicationManager.Application.Workbooks.Open(Me.Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")))
             oExcel.Activate()
 
             If oExcel IsNot Nothing Then ' Active la fenêtre principale (When starting the activities with EM3, we need to maximise the Main Window)
-                Component.ApplicationManager.Application.ActiveWindow.WindowState = ExcelInterop.XlWindowState.xlMaximized 'Maximised 
+                My.Component.ApplicationManager.Application.ActiveWindow.WindowState = ExcelInterop.XlWindowState.xlMaximized 'Maximised 
             End If
 
-            Component.Init.FinalTasks(Me.Paths(Resources))
+            My.Component.Init.FinalTasks(Me.Paths(Resources))
             TraceHelp.FinTrace(Me.GetType().ToString, "Init")
 
             Return MyBase.Init
@@ -182,7 +182,7 @@ Friend Class AU4x6404
         Try
 
             ' Assumes the active workbook is the file opened in Init.
-            oExcel = Component.ApplicationManager.Application.ActiveWorkbook
+            oExcel = My.Component.ApplicationManager.Application.ActiveWorkbook
 
             'Renseigner ici les commentaires, cellules actives et les range à valider dans le worksheet
 
@@ -190,12 +190,12 @@ Friend Class AU4x6404
 
             workbookManager.CommentCells.Add(New KeyValuePair(Of Integer, String)(1, "K9"))
             ' K9 is recorded in CommentCells, which PreTest later passes to IsCommentOK.
-            Component.InitComplete.CreateComment(Resources, oExcel, workbookManager.CommentCells)
+            My.Component.InitComplete.CreateComment(Resources, oExcel, workbookManager.CommentCells)
 
             'ActiveCell
 
             workbookManager.ActiveCells.Add(New KeyValuePair(Of Integer, String)(1, "G2"))
-            Component.InitComplete.ActiveCell(Resources, oExcel, workbookManager.ActiveCells)
+            My.Component.InitComplete.ActiveCell(Resources, oExcel, workbookManager.ActiveCells)
 
             'Sheets Count
 
@@ -286,105 +286,105 @@ Friend Class AU4x6404
 
             ' Every check returns its non-ready state at once. Order matters: the workbook
             ' must be found and active before any check reads it.
-            PreTest = Component.PreTest.CommonTasks(Resources)
-            If PreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.rdy Then
+            PreTest = My.Component.PreTest.CommonTasks(Resources)
+            If PreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Exit Function
             End If
 
             'Application.Activate
-            Component.ApplicationManager.Activate()
+            My.Component.ApplicationManager.Activate()
 
             'Vérifier qu'on est en mode Modification
-            PreTest = Component.PreTest.IsInEditMode(Resources)
-            If PreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.rdy Then
+            PreTest = My.Component.PreTest.IsInEditMode(Resources)
+            If PreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Exit Function
             End If
 
             'Recupérer Worbook si on l'a pas sélectionné dans l'application (si multiple)
-            PreTest = Component.PreTest.GetWorkBook(Resources, oExcel, Me.Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Me.Paths)
-            If PreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.rdy Then
+            PreTest = My.Component.PreTest.GetWorkBook(Resources, oExcel, Me.Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Me.Paths)
+            If PreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Exit Function
             End If
 
-            PreTest = Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
-            If PreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.rdy Then
+            PreTest = My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
+            If PreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Exit Function
             End If
 
-            PreTest = Component.PreTest.IsWorkBookActive(Resources, oExcel)
-            If PreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.rdy Then
+            PreTest = My.Component.PreTest.IsWorkBookActive(Resources, oExcel)
+            If PreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Exit Function
             End If
 
-            PreTest = Component.PreTest.IsSheetNumberOK(Resources, oExcel, workbookManager.SheetsCount)
-            If PreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.rdy Then
+            PreTest = My.Component.PreTest.IsSheetNumberOK(Resources, oExcel, workbookManager.SheetsCount)
+            If PreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Exit Function
             End If
 
-            PreTest = Component.PreTest.IsSheetsNameOK(Resources, oExcel, workbookManager.SheetsNames)
-            If PreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.rdy Then
+            PreTest = My.Component.PreTest.IsSheetsNameOK(Resources, oExcel, workbookManager.SheetsNames)
+            If PreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Exit Function
             End If
 
-            PreTest = Component.PreTest.IsCommentOK(Resources, oExcel, workbookManager.CommentCells)
-            If PreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.rdy Then
+            PreTest = My.Component.PreTest.IsCommentOK(Resources, oExcel, workbookManager.CommentCells)
+            If PreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Exit Function
             End If
 
             ' The chart field passed here is the one Test reads. Nothing else in this class
             ' assigns it.
-            PreTest = Component.PreTest.IsChartOK(Resources, oExcel, 1, chart)
-            If PreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.rdy Then
+            PreTest = My.Component.PreTest.IsChartOK(Resources, oExcel, 1, chart)
+            If PreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Exit Function
             End If
 
-            PreTest = Component.PreTest.All4SeriesOK(Resources, oExcel, 1, chart) ' si la collection comporte 4 series
-            If PreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.rdy Then
+            PreTest = My.Component.PreTest.All4SeriesOK(Resources, oExcel, 1, chart) ' si la collection comporte 4 series
+            If PreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Exit Function
             End If
 
             ' H5:K5 must pass the empty, validity, numeric-type and zero checks before
             ' scoring, so Test can read a chart built from usable data.
-            PreTest = Component.PreTest.IsEmptyCell(Resources, DirectCast(oExcel.Sheets(1), ExcelInterop.Worksheet), "H5:K5")
-            If PreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.rdy Then
+            PreTest = My.Component.PreTest.IsEmptyCell(Resources, DirectCast(oExcel.Sheets(1), ExcelInterop.Worksheet), "H5:K5")
+            If PreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Exit Function
             End If
 
             'IsValidCell
-            PreTest = Component.PreTest.IsValidCell(Resources, DirectCast(oExcel.Sheets(1), ExcelInterop.Worksheet), "G5:K5")
-            If PreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.rdy Then
+            PreTest = My.Component.PreTest.IsValidCell(Resources, DirectCast(oExcel.Sheets(1), ExcelInterop.Worksheet), "G5:K5")
+            If PreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Exit Function
             End If
 
 
             '(formatage numerique dans les cellules) TypeCellsCore 
-            PreTest = Component.PreTest.TypeCellsOk(Resources, DirectCast(oExcel.Sheets(1), ExcelInterop.Worksheet), New String() {"H5:K5"}, "Double", False)
-            If PreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.rdy Then
+            PreTest = My.Component.PreTest.TypeCellsOk(Resources, DirectCast(oExcel.Sheets(1), ExcelInterop.Worksheet), New String() {"H5:K5"}, "Double", False)
+            If PreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Exit Function
             End If
 
-            PreTest = Component.PreTest.valueZeroInCells(Resources, DirectCast(oExcel.Sheets(1), ExcelInterop.Worksheet), "H5:K5")
-            If PreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.rdy Then
+            PreTest = My.Component.PreTest.valueZeroInCells(Resources, DirectCast(oExcel.Sheets(1), ExcelInterop.Worksheet), "H5:K5")
+            If PreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Exit Function
             End If
 
             ' Compares against the G5 text captured in InitComplete.
-            PreTest = Component.PreTest.HasModifiedCells(Resources, CType(oExcel.Sheets(1), ExcelInterop.Worksheet), workbookManager.CellsReferenceText, Component.PreTest.ValueType.Text)
-            If PreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.rdy Then
+            PreTest = My.Component.PreTest.HasModifiedCells(Resources, CType(oExcel.Sheets(1), ExcelInterop.Worksheet), workbookManager.CellsReferenceText, My.Component.PreTest.ValueType.Text)
+            If PreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Exit Function
             End If
@@ -445,7 +445,7 @@ Friend Class AU4x6404
                     result.Score = 0
                     result.Message = Resources.GetStringValue("Html_Response_B")
                     TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_B")
-                    Test = New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.rdy)
+                    Test = New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                     ' Exit Function inside the Try still runs the Finally, which clears chart.
                     Exit Function
 
@@ -454,7 +454,7 @@ Friend Class AU4x6404
                     result.Score = 0
                     result.Message = Resources.GetStringValue("Html_Response_A")
                     TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_A")
-                    Test = New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.rdy)
+                    Test = New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                     Exit Function
 
                 End If
@@ -467,7 +467,7 @@ Friend Class AU4x6404
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_C")
-                Test = New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.rdy)
+                Test = New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                 Exit Function
 
             End If
@@ -479,7 +479,7 @@ Friend Class AU4x6404
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_D")
                 TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_D")
-                Test = New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.rdy)
+                Test = New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                 Exit Function
 
             End If
@@ -490,7 +490,7 @@ Friend Class AU4x6404
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_E")
                 TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_E")
-                Test = New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.rdy)
+                Test = New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                 Exit Function
 
             End If
@@ -506,7 +506,7 @@ Friend Class AU4x6404
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_D")
                 TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_D")
-                Test = New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.rdy)
+                Test = New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                 Exit Function
 
             End If
@@ -541,7 +541,7 @@ Friend Class AU4x6404
         ' The ready state is returned for both passed and failed attempts. Only an exception
         ' stops the flow.
         TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.rdy)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -554,13 +554,13 @@ Friend Class AU4x6404
             ' When CommonTasks returns nor, the files in the exercise folders are closed
             ' first. If that close fails, its state is returned. Otherwise the nor state from
             ' CommonTasks is returned.
-            TestComplete = Component.TestComplete.CommonTasks(Resources)
-            If TestComplete.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.rdy Then
+            TestComplete = My.Component.TestComplete.CommonTasks(Resources)
+            If TestComplete.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
-                If TestComplete.ReadyState = AssignedUnit.ReadyState.EnuReadyState.nor Then
+                If TestComplete.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
 
-                    Dim result As AssignedUnit.ReadyState = Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.Destination(Resources), Me.Paths.TemplateFolder(Resources), Resources)
-                    If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.rdy Then
+                    Dim result As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Resources), Me.Paths.TemplateFolder(Resources), Resources)
+                    If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                         Return result
                     End If
@@ -572,30 +572,30 @@ Friend Class AU4x6404
             End If
 
             'Vérifier qu'on est en mode Modification
-            TestComplete = Component.PreTest.IsInEditMode(Resources)
+            TestComplete = My.Component.PreTest.IsInEditMode(Resources)
 
             'Pour réinitialiser le ReadyState
-            If TestComplete.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.rdy Then
+            If TestComplete.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return TestComplete
             End If
 
             ' The working file is closed before the other files and before settings are
             ' restored, so the restored parameters are not overwritten by open workbooks.
-            Component.TestComplete.CloseWorkingFile(Resources, 1, True)
+            My.Component.TestComplete.CloseWorkingFile(Resources, 1, True)
 
-            TestComplete = Component.TestComplete.CloseOtherFiles(Resources)
-            If TestComplete.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.rdy Then
+            TestComplete = My.Component.TestComplete.CloseOtherFiles(Resources)
+            If TestComplete.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return TestComplete
             End If
 
             ' Runs only after CloseOtherFiles reported ready. An earlier return skips the
             ' restore.
-            Component.TestComplete.RestoreUserParameters(userParameters)
+            My.Component.TestComplete.RestoreUserParameters(userParameters)
 
-            TestComplete = Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.Destination(Resources), Me.Paths.TemplateFolder(Resources), Resources)
-            If TestComplete.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.rdy Then
+            TestComplete = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Resources), Me.Paths.TemplateFolder(Resources), Resources)
+            If TestComplete.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return TestComplete
             End If

@@ -107,7 +107,7 @@ Friend Class AU4x6406
 
             FolderInfos1 = New FolderInfos
             FolderInfos1.SourceFolder = Paths.SourceFilePath
-            FolderInfos1.DestinationFolder = Paths.DestinationFolder(resources)
+            FolderInfos1.DestinationFolder = Paths.WorkingFolder(resources)
 
             FileInfos1 = New FileInfos(resources.GetStringValue("File_SourceName_1"), resources.GetStringValue("File_DestinationName_1"))
             FolderInfos1.FileInfosList.Add(FileInfos1)
@@ -126,7 +126,7 @@ Friend Class AU4x6406
             If Not Workbook Is Nothing Then My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Microsoft.Office.Interop.Excel.XlWindowState.xlMaximized
 
             ' Ferme toutes les autres fenêtres
-            My.Component.Init.FinalTasks(Paths.DestinationFolder(resources))
+            My.Component.Init.FinalTasks(Paths.WorkingFolder(resources))
 
         Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
@@ -351,7 +351,7 @@ Friend Class AU4x6406
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New ReadyState(ReadyState.EnuReadyState.Ok)
+                Return New ReadyState(EnuReadyState.Ok)
             End If
 
             Axis = CType(chart, Microsoft.Office.Interop.Excel._Chart).Axes(Microsoft.Office.Interop.Excel.XlAxisType.xlCategory, Microsoft.Office.Interop.Excel.XlAxisGroup.xlPrimary)
@@ -360,7 +360,7 @@ Friend Class AU4x6406
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_A")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return New ReadyState(ReadyState.EnuReadyState.Ok)
+                Return New ReadyState(EnuReadyState.Ok)
             End If
 
             ' Font.Size comes back as an Object, so CDec converts it before the comparison. A size
@@ -369,7 +369,7 @@ Friend Class AU4x6406
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New ReadyState(ReadyState.EnuReadyState.Ok)
+                Return New ReadyState(EnuReadyState.Ok)
             End If
 
             ' Full score only when none of the three checks above matched.
@@ -393,7 +393,7 @@ Friend Class AU4x6406
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New ReadyState(ReadyState.EnuReadyState.Ok)
+        Return New ReadyState(EnuReadyState.Ok)
 
     End Function
 
@@ -407,9 +407,9 @@ Friend Class AU4x6406
             If ReadyState.ReadyState <> EnuReadyState.Ok Then
                 ' On Retry the template files are closed before the state is returned. If closing
                 ' fails, its state is returned instead of Retry.
-                If ReadyState.ReadyState = EnuReadyState.Retry Then
+                If ReadyState.ReadyState = EnuReadyState.Ko Then
                     ' Ferme les fichiers template s'ils sont ouverts
-                    Dim CloseReadyState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.DestinationFolder(resources), Paths.TemplateFolder(resources), resources)
+                    Dim CloseReadyState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(resources), Paths.TemplateFolder(resources), resources)
                     If CloseReadyState.ReadyState <> EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return CloseReadyState
@@ -444,7 +444,7 @@ Friend Class AU4x6406
             My.Component.TestComplete.RestoreUserParameters(userParameters)
 
             ' Ferme les fichiers template s'ils sont ouverts
-            ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.DestinationFolder(resources), Paths.TemplateFolder(resources), resources)
+            ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(resources), Paths.TemplateFolder(resources), resources)
             If ReadyState.ReadyState <> EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return ReadyState
@@ -499,14 +499,14 @@ Friend Class AU4x6406
                 TickLabels = Axis.TickLabels
             Catch ex As System.Exception
                 TraceHelp.FinTrace(Me.GetType.ToString, "LabelOK", "ShowDialogAndStartAgain")
-                Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndStartAgain, messageBox)
+                Return New ReadyState(EnuReadyState.ShowDialogAndStartAgain, messageBox)
             End Try
 
             ' Only labels next to the axis pass. Any other position, including none, asks the
             ' learner to correct and retry.
             If Axis.TickLabelPosition <> Microsoft.Office.Interop.Excel.XlTickLabelPosition.xlTickLabelPositionNextToAxis Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "LabelOK", "ShowDialogAndStartAgain")
-                Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndStartAgain, messageBox)
+                Return New ReadyState(EnuReadyState.ShowDialogAndStartAgain, messageBox)
             End If
 
         Catch wae As WindowsApplicationException
@@ -525,7 +525,7 @@ Friend Class AU4x6406
 
         TraceHelp.FinTrace(Me.GetType.ToString, "LabelOK", "OK")
 
-        Return New ReadyState(ReadyState.EnuReadyState.Ok, messageBox)
+        Return New ReadyState(EnuReadyState.Ok, messageBox)
 
     End Function
 

@@ -101,7 +101,7 @@ Friend Class AU4x6407
 
             ' Returning early here skips SaveUserParameters, so userParameters stays Nothing.
             odrResultat = My.Component.PreInit.IsValidApplication(Resources)
-            If odrResultat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If odrResultat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return odrResultat
             End If
@@ -274,7 +274,7 @@ Friend Class AU4x6407
 
         Try
             odrResult = My.Component.PreTest.CommonTasks(Resources)
-            If (odrResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (odrResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return odrResult
             End If
@@ -284,20 +284,20 @@ Friend Class AU4x6407
 
             'Check if mouse is down or up
             odrResult = My.Component.PreTest.IsInEditMode(Resources)
-            If (odrResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (odrResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return odrResult
             End If
 
             'Vérifie si l'objet Workbook a été crée
             odrResult = My.Component.PreTest.GetWorkBook(Resources, objWorkBook, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If (odrResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (odrResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return odrResult
             End If
 
             odrResult = My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
-            If (Not odrResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (Not odrResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return odrResult
             End If
@@ -305,28 +305,28 @@ Friend Class AU4x6407
 
             'Vérifie si le fichier est actif
             odrResult = My.Component.PreTest.IsWorkBookActive(Resources, objWorkBook)
-            If (odrResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (odrResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return odrResult
             End If
 
             'Checking sheetcount
             odrResult = My.Component.PreTest.IsSheetNumberOK(Resources, objWorkBook, workbookManager.SheetsCount)
-            If (odrResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (odrResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return odrResult
             End If
 
             'check sheetname
             odrResult = My.Component.PreTest.IsSheetsNameOK(Resources, objWorkBook, workbookManager.SheetsNames)
-            If (odrResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (odrResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return odrResult
             End If
 
             'control comment
             odrResult = My.Component.PreTest.IsCommentOK(Resources, objWorkBook, workbookManager.CommentCells)
-            If (odrResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (odrResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return odrResult
             End If
@@ -334,14 +334,14 @@ Friend Class AU4x6407
 
             'Check if the chart exist
             odrResult = My.Component.PreTest.IsChartOK(Resources, objWorkBook, 1, chart)
-            If (Not odrResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (Not odrResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return odrResult
             End If
 
             'Check if All4Series exist
             odrResult = My.Component.PreTest.All4SeriesOK(Resources, objWorkBook, 1, chart)
-            If (odrResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (odrResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return odrResult
             End If
@@ -349,7 +349,7 @@ Friend Class AU4x6407
             ' A missing legend asks the learner to try again instead of scoring. The legend
             ' position is judged only in Test.
             odrResult = hasLegend(Resources, chart)
-            If (odrResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+            If (odrResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return odrResult
             End If
@@ -388,12 +388,12 @@ Friend Class AU4x6407
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
-                Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             ElseIf chart.Legend.Position <> Microsoft.Office.Interop.Excel.XlLegendPosition.xlLegendPositionRight Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_A")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_A")
-                Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Only xlLegendPositionRight gets here, so it is the only position that scores 100.
@@ -420,7 +420,7 @@ Friend Class AU4x6407
 
         TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
 
-        Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New Plugin.Base.AssignedUnit.ReadyState(Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     ''' <summary>
@@ -434,12 +434,12 @@ Friend Class AU4x6407
 
             Dim odrResultat As Plugin.Base.AssignedUnit.ReadyState
             odrResultat = My.Component.TestComplete.CommonTasks(Resources)
-            If odrResultat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If odrResultat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On NotReady, open files are closed first. If that close fails, its state is
                 ' returned instead of the original one.
-                If odrResultat.ReadyState = AssignedUnit.ReadyState.EnuReadyState.NotReady Then
+                If odrResultat.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim odrResultat2 As Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Resources), Me.Paths.TemplateFolder(Resources), Resources)
-                    If odrResultat2.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                    If odrResultat2.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return odrResultat2
                     End If
@@ -452,7 +452,7 @@ Friend Class AU4x6407
 
             ' Closing files while a cell is being edited is avoided by checking edit mode first.
             odrResultat = My.Component.PreTest.IsInEditMode(Resources)
-            If odrResultat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If odrResultat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return odrResultat
             End If
@@ -462,7 +462,7 @@ Friend Class AU4x6407
 
             'CLOSING OTHER FILE'S
             odrResultat = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If odrResultat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If odrResultat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return odrResultat
             End If
@@ -472,7 +472,7 @@ Friend Class AU4x6407
 
             'Ferme tous les fichiers qui seraient à leur tour ouvert.
             odrResultat = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Resources), Me.Paths.TemplateFolder(Resources), Resources)
-            If odrResultat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If odrResultat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return odrResultat
             End If
@@ -504,7 +504,7 @@ Friend Class AU4x6407
     ''' <summary>
     ''' This parameter hides the class field of the same name. The field is passed in from PreTest.
     ''' </summary>
-    Private Function hasLegend(ByVal objResources As ResourceManager, ByVal chart As Microsoft.Office.Interop.Excel.Chart) As Plugin.Base.AssignedUnit.ReadyState
+    Private Function hasLegend(ByVal objResources As Client.Plugin.Base.V1.ResourceManager, ByVal chart As Microsoft.Office.Interop.Excel.Chart) As Plugin.Base.AssignedUnit.ReadyState
 
         Dim objMessageResources As New MessageBoxContent
         TraceHelp.DebutTrace(Me.GetType().ToString(), "hasLegend")
@@ -537,7 +537,7 @@ Friend Class AU4x6407
 
         TraceHelp.FinTrace(Me.GetType().ToString(), "hasLegend", "OK")
 
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready, objMessageResources)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok, objMessageResources)
         'fin code
     End Function
 

@@ -27,7 +27,7 @@ Friend Class AU4x6408
     ''' names, and the G5 text. Read in PreTest.
     ''' </summary>
     Private workbookManager As New WorkbookManager
-    Private chart As Excel.Chart
+    Private chart As Microsoft.Office.Interop.Excel.Chart
 
 #End Region
 
@@ -78,7 +78,7 @@ Friend Class AU4x6408
             Dim mioReadyState As Client.Plugin.Base.AssignedUnit.ReadyState
             mioReadyState = My.Component.PreInit.IsValidApplication(Me.Resources)
 
-            If mioReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If mioReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Call TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return mioReadyState
             End If
@@ -113,7 +113,7 @@ Friend Class AU4x6408
 
     Public Overrides Function Init() As Client.Plugin.Base.AssignedUnit.ReadyState
 
-        Dim wkbWorkBook As Excel.Workbook = Nothing
+        Dim wkbWorkBook As Microsoft.Office.Interop.Excel.Workbook = Nothing
         Dim FoldersInfos As Client.Plugin.Base.Component.FolderInfos = Nothing
         Dim myFileInfos1 As Client.Plugin.Base.Component.FileInfos = Nothing
 
@@ -141,7 +141,7 @@ Friend Class AU4x6408
             wkbWorkBook.Activate()
 
             If Not wkbWorkBook Is Nothing Then
-                My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Excel.XlWindowState.xlMaximized
+                My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Microsoft.Office.Interop.Excel.XlWindowState.xlMaximized
             End If
 
 
@@ -171,8 +171,8 @@ Friend Class AU4x6408
 
     Public Overrides Function InitComplete() As Client.Plugin.Base.AssignedUnit.ReadyState
 
-        Dim wkbWorkBook As Excel.Workbook = Nothing
-        Dim wksWorkSheet As Excel.Worksheet = Nothing
+        Dim wkbWorkBook As Microsoft.Office.Interop.Excel.Workbook = Nothing
+        Dim wksWorkSheet As Microsoft.Office.Interop.Excel.Worksheet = Nothing
 
         Call TraceHelp.DebutTrace(Me.GetType.ToString, "InitComplete")
 
@@ -200,7 +200,7 @@ Friend Class AU4x6408
             For i As Integer = 1 To wkbWorkBook.Sheets.Count
                 ' DirectCast needs every sheet to be a worksheet. A chart sheet throws here
                 ' and surfaces as AU4x6408_InitComplete_Error.
-                workbookManager.SheetsNames.Add(DirectCast(wkbWorkBook.Sheets(i), Excel.Worksheet).Name)
+                workbookManager.SheetsNames.Add(DirectCast(wkbWorkBook.Sheets(i), Microsoft.Office.Interop.Excel.Worksheet).Name)
             Next
 
             'Récupération des valeurs originales des cellules
@@ -213,7 +213,7 @@ Friend Class AU4x6408
 
             ' Saving fixes the comment on K9 and the G2 selection in the working copy as the
             ' starting state.
-            DirectCast(My.Component.ApplicationManager.Application.ActiveWorkbook, Excel.Workbook).Save()
+            DirectCast(My.Component.ApplicationManager.Application.ActiveWorkbook, Microsoft.Office.Interop.Excel.Workbook).Save()
 
         Catch EnfInitComplete As WindowsApplicationException
             Call TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
@@ -239,7 +239,7 @@ Friend Class AU4x6408
 
     Public Overrides Function PreTest() As Client.Plugin.Base.AssignedUnit.ReadyState
 
-        Dim wkbWorkBook As Excel.Workbook = Nothing
+        Dim wkbWorkBook As Microsoft.Office.Interop.Excel.Workbook = Nothing
 
         Call TraceHelp.DebutTrace(Me.GetType.ToString, "PreTest")
 
@@ -251,7 +251,7 @@ Friend Class AU4x6408
 
             ' Each check returns its own non-Ready state at once, so the first failure decides
             ' which message the learner sees.
-            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Call TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
@@ -261,7 +261,7 @@ Friend Class AU4x6408
 
             myReadyState = My.Component.PreTest.IsInEditMode(Me.Resources)
 
-            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Call TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
@@ -270,42 +270,42 @@ Friend Class AU4x6408
             ' inspects.
             myReadyState = My.Component.PreTest.GetWorkBook(Me.Resources, wkbWorkBook, Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Me.Paths)
 
-            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Call TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
 
             myReadyState = My.Component.PreTest.IsWorkBookHide(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1"))
 
-            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Call TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
 
             myReadyState = My.Component.PreTest.IsWorkBookActive(Me.Resources, wkbWorkBook)
 
-            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Call TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
 
             myReadyState = My.Component.PreTest.IsSheetNumberOK(Me.Resources, wkbWorkBook, workbookManager.SheetsCount)
 
-            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Call TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
 
             myReadyState = My.Component.PreTest.IsSheetsNameOK(Me.Resources, wkbWorkBook, workbookManager.SheetsNames)
 
-            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Call TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
 
             myReadyState = My.Component.PreTest.IsCommentOK(Me.Resources, wkbWorkBook, workbookManager.CommentCells)
 
-            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Call TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
@@ -314,14 +314,14 @@ Friend Class AU4x6408
             ' work on it.
             myReadyState = My.Component.PreTest.IsChartOK(Me.Resources, wkbWorkBook, 1, chart)
 
-            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Call TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
 
             myReadyState = My.Component.PreTest.All4SeriesOK(Me.Resources, wkbWorkBook, 1, chart)
 
-            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Call TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
@@ -329,7 +329,7 @@ Friend Class AU4x6408
             ' G5:K5 contains H5:K5, the range whose number format Test grades.
             myReadyState = My.Component.PreTest.IsEmptyCell(Me.Resources, wkbWorkBook.Sheets(1), "G5:K5")
 
-            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Call TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
@@ -337,7 +337,7 @@ Friend Class AU4x6408
             ' Compares G5 with the text stored in InitComplete.
             myReadyState = My.Component.PreTest.HasModifiedCells(Me.Resources, wkbWorkBook.Sheets(1), workbookManager.CellsReferenceText, My.Component.PreTest.ValueType.TEXT)
 
-            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Call TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
@@ -346,7 +346,7 @@ Friend Class AU4x6408
             ' before a missing label is reported.
             myReadyState = DataLabel2OK(Me.Resources, chart)
 
-            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Call TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myReadyState
             End If
@@ -374,12 +374,12 @@ Friend Class AU4x6408
 
     Public Overrides Function Test(ByRef result As Client.Plugin.Interfaces.AssignedUnit.Result) As Client.Plugin.Base.AssignedUnit.ReadyState
 
-        Dim wkbWorkBook As Excel.Workbook = Nothing
-        Dim wksWorkSheet As Excel.Worksheet = Nothing
-        Dim rngRange As Excel.Range = Nothing
-        Dim srSerie As Excel.Series = Nothing
-        Dim dtlDataLabels As Excel.DataLabels = Nothing
-        Dim pntsPoint As Excel.Points = Nothing
+        Dim wkbWorkBook As Microsoft.Office.Interop.Excel.Workbook = Nothing
+        Dim wksWorkSheet As Microsoft.Office.Interop.Excel.Worksheet = Nothing
+        Dim rngRange As Microsoft.Office.Interop.Excel.Range = Nothing
+        Dim srSerie As Microsoft.Office.Interop.Excel.Series = Nothing
+        Dim dtlDataLabels As Microsoft.Office.Interop.Excel.DataLabels = Nothing
+        Dim pntsPoint As Microsoft.Office.Interop.Excel.Points = Nothing
         ' The group separator comes from the culture captured at start-up, not from the
         ' current thread, so the accepted label format is built for the learner's own regional
         ' settings. With en-US it is ",", giving "#,##0".
@@ -392,7 +392,7 @@ Friend Class AU4x6408
         Try
 
             wkbWorkBook = My.Component.ApplicationManager.Application().ActiveWorkbook
-            wksWorkSheet = DirectCast(wkbWorkBook.Sheets(1), Excel.Worksheet)
+            wksWorkSheet = DirectCast(wkbWorkBook.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet)
             rngRange = wksWorkSheet.Range("H5:K5")
 
             ' All of H5:K5 must share one format equal to "0.00" in the current culture. A
@@ -405,7 +405,7 @@ Friend Class AU4x6408
                 result.Message = Me.Resources.GetStringValue("Html_Response_C")
 
                 Call TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' chart is the field passed to the chart checks in PreTest. Test has no chart of
@@ -431,7 +431,7 @@ Friend Class AU4x6408
                             result.Message = Me.Resources.GetStringValue("Html_Response_B")
 
                             Call TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                            Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                            Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                         End If
                     End If
 
@@ -447,7 +447,7 @@ Friend Class AU4x6408
                 result.Message = Me.Resources.GetStringValue("Html_Response_A")
 
                 Call TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             End If
 
@@ -458,7 +458,7 @@ Friend Class AU4x6408
                 result.Message = Me.Resources.GetStringValue("Html_Response_D")
 
                 Call TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'Tests passés avec réussite
@@ -493,7 +493,7 @@ Friend Class AU4x6408
 
         Call TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
 
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
 #End Region
@@ -512,11 +512,11 @@ Friend Class AU4x6408
             ' Only NotReady triggers closing the files of the working and template folders.
             ' Any other non-Ready state is returned unchanged, and a failed close returns that
             ' close state instead.
-            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
-                If myReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.NotReady Then
+                If myReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     myReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-                    If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                    If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Call TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return myReadyState
                     End If
@@ -529,7 +529,7 @@ Friend Class AU4x6408
             ' is checked before any workbook is closed.
             myReadyState = My.Component.PreTest.IsInEditMode(Me.Resources)
 
-            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Call TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return myReadyState
             End If
@@ -537,7 +537,7 @@ Friend Class AU4x6408
             My.Component.TestComplete.CloseWorkingFile(Me.Resources, 1, True)
             myReadyState = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
 
-            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Call TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return myReadyState
             End If
@@ -547,7 +547,7 @@ Friend Class AU4x6408
 
             myReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
 
-            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Call TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return myReadyState
             End If
@@ -575,13 +575,13 @@ Friend Class AU4x6408
     ''' Series 2 needs labels both at series level and on each of points 1 to 4. Otherwise the
     ''' learner gets the General_Message_D warning and must start again instead of being graded.
     ''' </summary>
-    Private Function DataLabel2OK(ByVal resources As Client.Plugin.Base.V1.ResourceManager, ByVal chart As Excel.Chart) As Client.Plugin.Base.AssignedUnit.ReadyState
+    Private Function DataLabel2OK(ByVal resources As Client.Plugin.Base.V1.ResourceManager, ByVal chart As Microsoft.Office.Interop.Excel.Chart) As Client.Plugin.Base.AssignedUnit.ReadyState
 
 
         Dim MessageBoxPassed As New Client.Plugin.Base.V1.Forms.MessageBoxContent
 
-        Dim srSerie As Excel.Series = Nothing
-        Dim pntsPoint As Excel.Points = Nothing
+        Dim srSerie As Microsoft.Office.Interop.Excel.Series = Nothing
+        Dim pntsPoint As Microsoft.Office.Interop.Excel.Points = Nothing
 
         Call TraceHelp.DebutTrace(Me.GetType.ToString, "DataLabel2OK")
 
@@ -636,7 +636,7 @@ Friend Class AU4x6408
         Call TraceHelp.FinTrace(Me.GetType.ToString, "DataLabel2OK", "OK")
         ' On success the same message content goes back with Ready. Only the state tells the
         ' caller whether to show it.
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready, MessageBoxPassed)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok, MessageBoxPassed)
     End Function
 
 #End Region

@@ -93,7 +93,7 @@ Friend Class AU4x6409
             enuCurrentReadyState = My.Component.PreInit.IsValidApplication(Me.Resources)
             ' Returning here skips the common tasks and the user-parameter save below, so
             ' TestComplete later restores Nothing.
-            If Not enuCurrentReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If Not enuCurrentReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return enuCurrentReadyState
             End If
@@ -255,7 +255,7 @@ Friend Class AU4x6409
             ' Appel de la classe reservé au pré test contenant les test commun à toutes les unitées
             ' affectés
             enuCurrentReadyState = My.Component.PreTest.CommonTasks(Me.Resources)
-            If Not enuCurrentReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If Not enuCurrentReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return enuCurrentReadyState
             End If
@@ -265,44 +265,44 @@ Friend Class AU4x6409
             My.Component.ApplicationManager.Activate()
 
             enuCurrentReadyState = My.Component.PreTest.IsInEditMode(Me.Resources)
-            If Not enuCurrentReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If Not enuCurrentReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return enuCurrentReadyState
             End If
 
             ' GetWorkBook supplies wb for every check that follows.
             enuCurrentReadyState = My.Component.PreTest.GetWorkBook(Me.Resources, wb, Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Me.Paths)
-            If Not enuCurrentReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If Not enuCurrentReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return enuCurrentReadyState
             End If
 
             enuCurrentReadyState = My.Component.PreTest.IsWorkBookHide(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1"))
-            If Not enuCurrentReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If Not enuCurrentReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return enuCurrentReadyState
             End If
 
             enuCurrentReadyState = My.Component.PreTest.IsWorkBookActive(Me.Resources, wb)
-            If Not enuCurrentReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If Not enuCurrentReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return enuCurrentReadyState
             End If
 
             enuCurrentReadyState = My.Component.PreTest.IsSheetNumberOK(Me.Resources, wb, bookManager.SheetsCount)
-            If Not enuCurrentReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If Not enuCurrentReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return enuCurrentReadyState
             End If
 
             enuCurrentReadyState = My.Component.PreTest.IsSheetsNameOK(Me.Resources, wb, bookManager.SheetsNames)
-            If Not enuCurrentReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If Not enuCurrentReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return enuCurrentReadyState
             End If
 
             enuCurrentReadyState = My.Component.PreTest.IsCommentOK(Me.Resources, wb, bookManager.CommentCells)
-            If Not enuCurrentReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If Not enuCurrentReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return enuCurrentReadyState
             End If
@@ -310,13 +310,13 @@ Friend Class AU4x6409
             ' IsChartOK must stay ahead of All4SeriesOK and AxisY_OK, because they and Test work
             ' on the same currentChart.
             enuCurrentReadyState = My.Component.PreTest.IsChartOK(Me.Resources, wb, 1, Me.currentChart)
-            If Not enuCurrentReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If Not enuCurrentReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return enuCurrentReadyState
             End If
 
             enuCurrentReadyState = My.Component.PreTest.All4SeriesOK(Me.Resources, wb, 1, Me.currentChart)
-            If Not enuCurrentReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If Not enuCurrentReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return enuCurrentReadyState
             End If
@@ -324,13 +324,13 @@ Friend Class AU4x6409
             ' This compares against the H8 to K8 values recorded in InitComplete, as numbers, on
             ' the first sheet only.
             enuCurrentReadyState = My.Component.PreTest.HasModifiedCells(Me.Resources, DirectCast(wb.Sheets(1), Worksheet), bookManager.CellsReferenceValue, My.Component.PreTest.ValueType.NUMERIC)
-            If Not enuCurrentReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If Not enuCurrentReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return enuCurrentReadyState
             End If
 
             enuCurrentReadyState = AxisY_OK(Me.Resources, Me.currentChart)
-            If Not enuCurrentReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If Not enuCurrentReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return enuCurrentReadyState
             End If
@@ -379,14 +379,14 @@ Friend Class AU4x6409
                     result.Score = 0
                     result.Message = Me.Resources.GetStringValue("Html_Response_A")
                     TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                 Else
                     result.Score = 0
                     ' The "#1" placeholder receives the step actually set. ToString uses the
                     ' current culture, so a step of 2.5 reads "2,5" under a French culture.
                     result.Message = Me.Resources.GetStringValue("Html_Response_B").Replace("#1", valueAxis.MajorUnit.ToString)
                     TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
             Else
                 ' This branch does not return here. It falls through the Finally to the OK return
@@ -413,7 +413,7 @@ Friend Class AU4x6409
             currentChart = Nothing
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     ''' <summary>
@@ -429,11 +429,11 @@ Friend Class AU4x6409
             ' Ajout de la fonction de fermeture des classeurs contenus dans les dossiers utiles EDITIONS
 
             currentReadyState = My.Component.TestComplete.CommonTasks(Resources)
-            If Not currentReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If Not currentReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Si le test est KO, on ferme les classeurs contenus dans les dossiers utiles
-                If currentReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.KO Then
+                If currentReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim close As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If Not close.ReadyState = AssignedUnit.ReadyState.EnuReadyState.OK Then
+                    If Not close.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return close
                     End If
@@ -443,7 +443,7 @@ Friend Class AU4x6409
             End If
 
             currentReadyState = My.Component.PreTest.IsInEditMode(Me.Resources)
-            If Not currentReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If Not currentReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return currentReadyState
             End If
@@ -454,7 +454,7 @@ Friend Class AU4x6409
 
             ' Ajout de la fonction de fermeture du reste des classeur ouvert par d'autres affectées à virifier si nécessaire
             currentReadyState = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If Not currentReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If Not currentReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return currentReadyState
             End If
@@ -466,7 +466,7 @@ Friend Class AU4x6409
 
             ' Ajout de la fonction de fermeture des classeurs contenus dans les dossiers utiles EDITIONS
             currentReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-            If Not currentReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If Not currentReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return currentReadyState
             End If
@@ -522,14 +522,14 @@ Friend Class AU4x6409
                     valuesY = axisY.TickLabels
                 Catch ex As Exception
                     TraceHelp.FinTrace(Me.GetType.ToString, "AxisY_OK", "ShowDialogAndStartAgain")
-                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.REDO, message)
+                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, message)
                 End Try
 
                 ' Labels can exist yet be hidden. A position of none is treated like a missing
                 ' axis and also asks the learner to start again.
                 If CInt(axisY.TickLabelPosition) = CInt(XlTickLabelPosition.xlTickLabelPositionNone) Then
                     TraceHelp.FinTrace(Me.GetType.ToString, "AxisY_OK", "ShowDialogAndStartAgain")
-                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.REDO, message)
+                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, message)
                 End If
 
             Catch ex As Common.Exceptions.WindowsApplicationException
@@ -551,7 +551,7 @@ Friend Class AU4x6409
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "AxisY_OK", "OK")
         ' The message goes back even on OK. PreTest only looks at ReadyState.
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK, message)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok, message)
     End Function
 #End Region
 

@@ -96,7 +96,7 @@ Friend Class AU4x6411 : Inherits AssignedUnitModel
       Dim state As ReadyState = My.Component.PreInit.IsValidApplication(Me.Resources)
       ' If the application check does not return Running, PreInit returns at once. In that case
       ' the common tasks do not run and no user parameters are saved.
-      If Not state.ReadyState = ReadyState.EnuReadyState.Running Then
+      If Not state.ReadyState = ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
         Return state
       End If
@@ -320,7 +320,7 @@ Friend Class AU4x6411 : Inherits AssignedUnitModel
       State = My.Component.PreTest.CommonTasks(Me.Resources)
 
 
-      If Not State.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Running Then
+      If Not State.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
         Return State
       End If
@@ -331,7 +331,7 @@ Friend Class AU4x6411 : Inherits AssignedUnitModel
       ' On contrôle que l'application est en mode édition
       State = My.Component.PreTest.IsInEditMode(Me.Resources)
 
-      If Not State.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Running Then
+      If Not State.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
         Return State
       End If
@@ -339,14 +339,14 @@ Friend Class AU4x6411 : Inherits AssignedUnitModel
       ' On contrôle l'existence du classeur
       State = My.Component.PreTest.GetWorkBook(Me.Resources, WorkBook, Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Me.Paths)
 
-      If Not State.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Running Then
+      If Not State.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
         Return State
       End If
 
       ' ** on contrôle que le Workbook n'est pas caché
       State = My.Component.PreTest.IsWorkBookHide(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1"))
 
-      If Not State.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Running Then
+      If Not State.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
         Return State
       End If
@@ -354,7 +354,7 @@ Friend Class AU4x6411 : Inherits AssignedUnitModel
       ' ** on contrôle que le classeur est actif 
       State = My.Component.PreTest.IsWorkBookActive(Me.Resources, WorkBook)
 
-      If Not State.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Running Then
+      If Not State.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
         Return State
       End If
@@ -363,7 +363,7 @@ Friend Class AU4x6411 : Inherits AssignedUnitModel
       State = My.Component.PreTest.IsSheetNumberOK(Me.Resources, WorkBook, Me.workbookManager.SheetsCount)
 
 
-      If Not State.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Running Then
+      If Not State.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
         Return State
       End If
@@ -371,14 +371,14 @@ Friend Class AU4x6411 : Inherits AssignedUnitModel
 
       State = My.Component.PreTest.IsSheetsNameOK(Me.Resources, WorkBook, Me.workbookManager.SheetsNames)
 
-      If Not State.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Running Then
+      If Not State.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
         Return State
       End If
       ' On contrôle la présence d'un commentaire dans la cellule K9
       State = My.Component.PreTest.IsCommentOK(CType(Me.Resources, V1.AssignedUnit.ResourceManager), WorkBook, Me.workbookManager.CommentCells)
 
-      If Not State.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Running Then
+      If Not State.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
         Return State
       End If
@@ -388,14 +388,14 @@ Friend Class AU4x6411 : Inherits AssignedUnitModel
       ' chart, series, then result cells.
       State = My.Component.PreTest.IsChartOK(Me.Resources, WorkBook, 1, chart)
 
-      If Not State.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Running Then
+      If Not State.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
         Return State
       End If
 
       State = My.Component.PreTest.All5SeriesOK(Me.Resources, WorkBook, 1, chart)
 
-      If Not State.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Running Then
+      If Not State.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
         Return State
       End If
@@ -404,7 +404,7 @@ Friend Class AU4x6411 : Inherits AssignedUnitModel
       ' is checked before validity, type and zero values, so the learner is told about blanks
       ' first.
       State = My.Component.PreTest.IsEmptyCell(CType(Me.Resources, V1.AssignedUnit.ResourceManager), WorkBook.Sheets.Item(1), New String() {"H4:K8"})
-      If Not State.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Running Then
+      If Not State.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
         Return State
       End If
@@ -412,7 +412,7 @@ Friend Class AU4x6411 : Inherits AssignedUnitModel
       ' ** Les cellules de résultats : H4 à K8 doivent être valides
       State = My.Component.PreTest.IsValidCell(CType(Me.Resources, V1.AssignedUnit.ResourceManager), WorkBook.Sheets.Item(1), New String() {"H4:K8"})
 
-      If Not State.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Running Then
+      If Not State.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
         Return State
       End If
@@ -420,7 +420,7 @@ Friend Class AU4x6411 : Inherits AssignedUnitModel
       ' Les cellules de résultats doivent contenir des nombres
       State = My.Component.PreTest.TypeCellsOk(CType(Me.Resources, V1.AssignedUnit.ResourceManager), WorkBook.Sheets.Item(1), New String() {"H4:K8"}, "Double", False)
 
-      If Not State.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Running Then
+      If Not State.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
         Return State
       End If
@@ -428,7 +428,7 @@ Friend Class AU4x6411 : Inherits AssignedUnitModel
       ' Y a t-il une valeur nulle dans une cellule de résultat ? 
       State = My.Component.PreTest.valueZeroInCells(CType(Me.Resources, V1.AssignedUnit.ResourceManager), WorkBook.Sheets.Item(1), New String() {"H4:K8"})
 
-      If Not State.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Running Then
+      If Not State.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
         Return State
       End If
@@ -496,7 +496,7 @@ Friend Class AU4x6411 : Inherits AssignedUnitModel
         TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_A")
         ' A failing score is a normal outcome, so Running is returned with Score 0 rather than
         ' an error state.
-        Return New AssignedUnit.ReadyState(ReadyState.EnuReadyState.Running)
+        Return New AssignedUnit.ReadyState(ReadyState.EnuReadyState.Ok)
       End If
 
       ' Vérifier l'épaisseur
@@ -504,7 +504,7 @@ Friend Class AU4x6411 : Inherits AssignedUnitModel
         result.Score = 0
         result.Message = Me.Resources.GetStringValue("Html_Response_B")
         TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
-        Return New AssignedUnit.ReadyState(ReadyState.EnuReadyState.Running)
+        Return New AssignedUnit.ReadyState(ReadyState.EnuReadyState.Ok)
       End If
 
 
@@ -536,7 +536,7 @@ Friend Class AU4x6411 : Inherits AssignedUnitModel
 
 
     TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
-    Return New AssignedUnit.ReadyState(ReadyState.EnuReadyState.Running)
+    Return New AssignedUnit.ReadyState(ReadyState.EnuReadyState.Ok)
 
   End Function
 #End Region
@@ -551,12 +551,12 @@ Friend Class AU4x6411 : Inherits AssignedUnitModel
     Try
       ' Exécuter les tâches communes 
       Dim state As ReadyState = My.Component.TestComplete.CommonTasks(Me.Resources)
-      If Not state.ReadyState = ReadyState.EnuReadyState.Running Then
-        If state.ReadyState = ReadyState.EnuReadyState.Failed Then
+      If Not state.ReadyState = ReadyState.EnuReadyState.Ok Then
+        If state.ReadyState = ReadyState.EnuReadyState.Ko Then
           ' When the common tasks report Failed, the working files are closed before returning,
           ' so nothing stays open from the failed attempt.
           state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-          If Not state.ReadyState = ReadyState.EnuReadyState.Running Then
+          If Not state.ReadyState = ReadyState.EnuReadyState.Ok Then
             TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
             Return state
           End If
@@ -567,7 +567,7 @@ Friend Class AU4x6411 : Inherits AssignedUnitModel
 
       'Contrôler que l'application est en mode édition
       state = My.Component.PreTest.IsInEditMode(Me.Resources)
-      If Not state.ReadyState = ReadyState.EnuReadyState.Running Then
+      If Not state.ReadyState = ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
         Return state
       End If
@@ -578,7 +578,7 @@ Friend Class AU4x6411 : Inherits AssignedUnitModel
 
       'Fermer les fichiers ouverts par l'utilisateur
       state = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-      If Not state.ReadyState = ReadyState.EnuReadyState.Running Then
+      If Not state.ReadyState = ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
         Return state
       End If
@@ -588,7 +588,7 @@ Friend Class AU4x6411 : Inherits AssignedUnitModel
 
       'Fermer les fichiers du dossier Jalralor
       state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-      If Not state.ReadyState = ReadyState.EnuReadyState.Running Then
+      If Not state.ReadyState = ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
         Return state
       End If

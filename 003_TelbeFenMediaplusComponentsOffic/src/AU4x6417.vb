@@ -63,7 +63,7 @@ Friend Class AU4x6417
         Dim ReadyState As AssignedUnit.ReadyState
 
         ReadyState = My.Component.PreInit.IsValidApplication(Me.Resources)
-        If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+        If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
           TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
           Return ReadyState
         End If
@@ -110,7 +110,7 @@ Friend Class AU4x6417
 
         FolderInfos = New Client.Plugin.Base.Component.FolderInfos
         FolderInfos.SourceFolder = Paths.SourceFilePath
-        FolderInfos.DestinationFolder = Paths().Path(Me.Resources)
+        FolderInfos.DestinationFolder = Paths().WorkingFolder(Me.Resources)
 
         FileInfos = New Client.Plugin.Base.Component.FileInfos(Me.Resources.GetStringValue("File_SourceName_1"), Me.Resources.GetStringValue("File_DestinationName_1"))
         FolderInfos.FileInfosList.Add(FileInfos)
@@ -127,7 +127,7 @@ Friend Class AU4x6417
           ' for the learner.
           My.Component.ApplicationManager.Application.ActiveWindow.WindowState = -4137
         End If
-        My.Component.Init.FinalTasks(Paths.Path(Me.Resources))
+        My.Component.Init.FinalTasks(Paths.WorkingFolder(Me.Resources))
 
       Catch ex As WindowsApplicationException
         TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
@@ -238,7 +238,7 @@ Friend Class AU4x6417
         ' Each check returns the first non-OK state it meets, so the later checks run only on a
         ' workbook that passed the earlier ones.
         ReadyState = My.Component.PreTest.CommonTasks(Me.Resources)
-        If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+        If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
           TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
           Return ReadyState
         End If
@@ -248,56 +248,56 @@ Friend Class AU4x6417
 
         ' Appel de PreTest.IsInEditMode
         ReadyState = My.Component.PreTest.IsInEditMode(Me.Resources)
-        If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+        If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
           TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
           Return ReadyState
         End If
 
         ' Récupération du fichier de travail
         ReadyState = My.Component.PreTest.GetWorkBook(Me.Resources, Workbook, Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Paths)
-        If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+        If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
           TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
           Return ReadyState
         End If
 
         ' Vérification que le classeur n'est pas caché
         ReadyState = My.Component.PreTest.IsWorkBookHide(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1"))
-        If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+        If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
           TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
           Return ReadyState
         End If
 
         ' Vérification que c'est le bon classeur qui est activé
         ReadyState = My.Component.PreTest.IsWorkBookActive(Me.Resources, Workbook)
-        If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+        If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
           TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
           Return ReadyState
         End If
 
         ' Vérification que le nombre de feuille n'a pas changé
         ReadyState = My.Component.PreTest.IsSheetNumberOK(Me.Resources, Workbook, workbookManager.SheetsCount)
-        If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+        If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
           TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
           Return ReadyState
         End If
 
         ' Vérification que le nom des feuilles n'a pas changé
         ReadyState = My.Component.PreTest.IsSheetsNameOK(Me.Resources, Workbook, workbookManager.SheetsNames)
-        If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+        If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
           TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
           Return ReadyState
         End If
 
         ' Vérification que les cellules commentées ne sont pas modifiées
         ReadyState = My.Component.PreTest.IsCommentOK(Me.Resources, Workbook, workbookManager.CommentCells)
-        If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+        If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
           TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
           Return ReadyState
         End If
 
         ' Appeler de PreTest.IsShapeOK
         ReadyState = My.Component.PreTest.IsShapeOK(Me.Resources, Workbook, 1, workbookManager.Shape)
-        If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+        If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
           TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
           Return ReadyState
         End If
@@ -344,14 +344,14 @@ Friend Class AU4x6417
           result.Score = 0        ' Ko
           result.Message = Me.Resources.GetStringValue("Html_Response_B")
           TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
-          readyState = New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+          readyState = New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
           Return readyState
           ' L'élève n'a pas sélectionné une zone de texte
         ElseIf Not (TypeOf selectedObject Is ExcelInterop.TextBox) Then
           result.Score = 0        ' Ko
           result.Message = Me.Resources.GetStringValue("Html_Response_A")
           TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_A")
-          readyState = New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+          readyState = New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
           Return readyState
         End If
 
@@ -365,7 +365,7 @@ Friend Class AU4x6417
           result.Score = 0        ' Ko
           result.Message = Me.Resources.GetStringValue("Html_Response_A")
           TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_A")
-          readyState = New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+          readyState = New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
           Return readyState
         End If
 
@@ -374,7 +374,7 @@ Friend Class AU4x6417
           result.Score = 0        ' KO
           result.Message = Me.Resources.GetStringValue("Html_Response_C")
           TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_C")
-          readyState = New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+          readyState = New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
           Return readyState
         End If
 
@@ -395,7 +395,7 @@ Friend Class AU4x6417
         Textbox = Nothing
       End Try
       TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
-      Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+      Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
 #End Region
@@ -409,16 +409,16 @@ Friend Class AU4x6417
 
         ' Appeler de TestComplete.CommonTasks
         ReadyState = My.Component.TestComplete.CommonTasks(Me.Resources)
-        If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+        If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
           ' Only NOK triggers closing every file in the folders. Any other non-OK state is
           ' returned without closing anything.
-          If ReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.NOK Then
+          If ReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
 
             ' Dès qu'une UA de 3 ou 4XXXX échoue, on ferme tous les fichiers par sécurité
-            Dim CloseReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.Path(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)
+            Dim CloseReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)
             ' If closing fails, its state is returned in place of the original NOK.
-            If CloseReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If CloseReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
               TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
               Return CloseReadyState
             End If
@@ -430,7 +430,7 @@ Friend Class AU4x6417
 
         ' Appeler de PreTest.IsInEditMode(Me.Resources)
         ReadyState = My.Component.PreTest.IsInEditMode(Me.Resources)
-        If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+        If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
           TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
           Return ReadyState
         End If
@@ -439,7 +439,7 @@ Friend Class AU4x6417
         My.Component.TestComplete.CloseWorkingFile(Me.Resources, 1, True)
 
         ReadyState = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-        If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+        If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
           TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
           Return ReadyState
         End If
@@ -448,8 +448,8 @@ Friend Class AU4x6417
         ' the final sweep of the folders.
         My.Component.TestComplete.RestoreUserParameters(userParameters)
 
-        ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.Path(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)
-        If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+        ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)
+        If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
           TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
           Return ReadyState
         End If

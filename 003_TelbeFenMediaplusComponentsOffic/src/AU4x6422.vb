@@ -90,7 +90,7 @@ Class AU4x6422
             currentState = My.Component.PreInit.IsValidApplication(Resources)
             ' The application is validated before Excel is started. An invalid state returns
             ' here without starting anything.
-            If (currentState.ReadyState <> ReadyState.EnuReadyState.ReadyOk) Then
+            If (currentState.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return currentState
             End If
@@ -259,7 +259,7 @@ Class AU4x6422
             ' Each check returns the first state other than ReadyOk, so the user is shown one
             ' problem at a time. The later checks compare against the sheet count, names,
             ' comment and shape recorded in InitComplete.
-            If (currentState.ReadyState <> ReadyState.EnuReadyState.ReadyOk) Then
+            If (currentState.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return currentState
             End If
@@ -269,55 +269,55 @@ Class AU4x6422
 
             ' Vérifie si Excel est en mode Édition
             currentState = My.Component.PreTest.IsInEditMode(Resources)
-            If (currentState.ReadyState <> ReadyState.EnuReadyState.ReadyOk) Then
+            If (currentState.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest") : Return currentState
             End If
 
             ' Récupère le classeur actif
             currentState = My.Component.PreTest.GetWorkBook(Resources, xrkWrkBk, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If (currentState.ReadyState <> ReadyState.EnuReadyState.ReadyOk) Then
+            If (currentState.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return currentState
             End If
 
             ' Vérifie si la fenêtre du classeur est masquée
             currentState = My.Component.PreTest.IsWorkBookHide(Resources, Me.Resources.GetStringValue("File_DestinationName_1"))
-            If (currentState.ReadyState <> ReadyState.EnuReadyState.ReadyOk) Then
+            If (currentState.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return currentState
             End If
 
             ' Vérifie que le classeur de destination est bien actif
             currentState = My.Component.PreTest.IsWorkBookActive(Resources, xrkWrkBk)
-            If (currentState.ReadyState <> ReadyState.EnuReadyState.ReadyOk) Then
+            If (currentState.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return currentState
             End If
 
             ' Vérifie si le nombre de feuille du classeur est correct
             currentState = My.Component.PreTest.IsSheetNumberOK(Resources, xrkWrkBk, Me.workbookManager.SheetsCount)
-            If (currentState.ReadyState <> ReadyState.EnuReadyState.ReadyOk) Then
+            If (currentState.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return currentState
             End If
 
             ' Vérifie les noms des feuilles
             currentState = My.Component.PreTest.IsSheetsNameOK(Resources, xrkWrkBk, Me.workbookManager.SheetsNames)
-            If (currentState.ReadyState <> ReadyState.EnuReadyState.ReadyOk) Then
+            If (currentState.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return currentState
             End If
 
             ' Vérifie si les commentaires sont présents
             currentState = My.Component.PreTest.IsCommentOK(Resources, xrkWrkBk, Me.workbookManager.CommentCells)
-            If (currentState.ReadyState <> ReadyState.EnuReadyState.ReadyOk) Then
+            If (currentState.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return currentState
             End If
 
             ' Vérifie les formes de la feuille
             currentState = My.Component.PreTest.IsShapeOK(Resources, xrkWrkBk, 1, Me.workbookManager.Shape)
-            If (currentState.ReadyState <> ReadyState.EnuReadyState.ReadyOk) Then
+            If (currentState.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return currentState
             End If
@@ -325,7 +325,7 @@ Class AU4x6422
 
             ' verification que la zone de text est présente
             currentState = Me.ShapeTextBoxOK(Resources, DirectCast(xrkWrkBk.Sheets(1), ExcelInterop.Worksheet), Me.workbookManager.Shape(0).Key)
-            If (currentState.ReadyState <> ReadyState.EnuReadyState.ReadyOk) Then
+            If (currentState.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return currentState
             End If
@@ -382,7 +382,7 @@ Class AU4x6422
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
                 ' A failed check still returns ReadyOk. A wrong answer is a score, not a state
                 ' error, so the caller goes on to TestComplete.
-                Return New ReadyState(ReadyState.EnuReadyState.ReadyOk)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' The camera preset is compared as a raw number against 25. Both checks must pass
@@ -392,7 +392,7 @@ Class AU4x6422
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New ReadyState(ReadyState.EnuReadyState.ReadyOk)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             result.Score = 100
@@ -415,7 +415,7 @@ Class AU4x6422
         End Try
 
         TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Ok")
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ReadyOk)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
 
     End Function
@@ -436,12 +436,12 @@ Class AU4x6422
             currentState = My.Component.TestComplete.CommonTasks(Resources)
 
             ' Gestion des retours
-            If (currentState.ReadyState <> ReadyState.EnuReadyState.ReadyOk) Then
+            If (currentState.ReadyState <> ReadyState.EnuReadyState.Ok) Then
 
                 ' En cas de retour 'NoReady' on doit tout de même effacer les fichiers
-                If (currentState.ReadyState = ReadyState.EnuReadyState.NoReady) Then
+                If (currentState.ReadyState = ReadyState.EnuReadyState.Ko) Then
                     Dim foldersTestComplete As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If (foldersTestComplete.ReadyState <> ReadyState.EnuReadyState.ReadyOk) Then TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete") : Return foldersTestComplete
+                    If (foldersTestComplete.ReadyState <> ReadyState.EnuReadyState.Ok) Then TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete") : Return foldersTestComplete
                 End If
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
@@ -450,7 +450,7 @@ Class AU4x6422
 
             ' Vérifie si Excel est en mode Édition
             currentState = My.Component.PreTest.IsInEditMode(Resources)
-            If (currentState.ReadyState <> ReadyState.EnuReadyState.ReadyOk) Then
+            If (currentState.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return currentState
             End If
@@ -460,7 +460,7 @@ Class AU4x6422
 
             ' Ferme tous les autres classeurs/documents
             currentState = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If (currentState.ReadyState <> ReadyState.EnuReadyState.ReadyOk) Then
+            If (currentState.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return currentState
             End If
@@ -470,7 +470,7 @@ Class AU4x6422
 
             ' Supprime tous les fichiers de contôle JALRALOR et Utilisateur dans tous les dossiers
             currentState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-            If (currentState.ReadyState <> ReadyState.EnuReadyState.ReadyOk) Then
+            If (currentState.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return currentState
             End If
@@ -527,7 +527,7 @@ Class AU4x6422
             End If
 
             TraceHelp.FinTrace(Me.GetType.ToString, "ShapeTextBoxOK", "Ok")
-            Return New ReadyState(ReadyState.EnuReadyState.ReadyOk)
+            Return New ReadyState(ReadyState.EnuReadyState.Ok)
         Catch exWindows As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "ShapeTextBoxOK")
             Throw

@@ -120,7 +120,7 @@ Friend Class AU4x6423
             '   alimentation des paramètres
             oFolderInfos.SourceFolder = Me.Paths.SourceFilePath
 
-            oFolderInfos.DestinationFolder = Paths.WorkFolder(Resources)
+            oFolderInfos.DestinationFolder = Paths.WorkingFolder(Resources)
             ' Two files are copied into the work folder, but only the first is opened here.
             ' File_DestinationName_1 is also the name that PreTest and DeletePicture use to find
             ' the workbook.
@@ -143,7 +143,7 @@ Friend Class AU4x6423
             End If
 
 
-            My.Component.Init.FinalTasks(Paths.WorkFolder(Resources))
+            My.Component.Init.FinalTasks(Paths.WorkingFolder(Resources))
         Catch oExcept As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
             Throw
@@ -365,11 +365,11 @@ Friend Class AU4x6423
             If Not oReady.ReadyState = ReadyState.EnuReadyState.Ok Then
                 ' Any state other than Ok ends TestComplete here. Only CommonTraitment triggers
                 ' closing the folder files first.
-                If oReady.ReadyState = ReadyState.EnuReadyState.CommonTraitment Then
+                If oReady.ReadyState = ReadyState.EnuReadyState.Ko Then
                     ' In the CommonTraitment case, the files in the work and template folders are
                     ' closed, and then that state is returned without the picture cleanup or the
                     ' restoring of user parameters.
-                    oReady = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkFolder(Resources), Me.Paths.TemplateFolder(Resources), Resources)
+                    oReady = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Resources), Me.Paths.TemplateFolder(Resources), Resources)
                     If Not oReady.ReadyState = ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return oReady
@@ -404,7 +404,7 @@ Friend Class AU4x6423
             My.Component.TestComplete.RestoreUserParameters(userParameters)
 
             'Processus commun de l'Appli
-            oReady = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkFolder(Resources), Me.Paths.TemplateFolder(Resources), Resources)
+            oReady = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Resources), Me.Paths.TemplateFolder(Resources), Resources)
             If Not oReady.ReadyState = ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return oReady

@@ -80,7 +80,7 @@ Friend Class AU4x6425
                Dim readyState As AssignedUnit.ReadyState = My.Component.PreInit.IsValidApplication(Resources)
                ' A failed application check is returned as a state, not thrown. Common tasks and
                ' saving user parameters are then skipped.
-               If Not readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.SUCCESS Then
+               If Not readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                    Return readyState
                End If
@@ -251,7 +251,7 @@ Friend Class AU4x6425
            Try
                ' Common tasks for test units from 4x6400 to 4x6449 in phase PreTest
                Dim readyState As AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks(Resources)
-               If Not readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.SUCCESS Then
+               If Not readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                    Return readyState
                End If
@@ -260,7 +260,7 @@ Friend Class AU4x6425
 
                ' Checks if Edit Mode is in False 
                readyState = My.Component.PreTest.IsInEditMode(Resources)
-               If Not readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.SUCCESS Then
+               If Not readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                    Return readyState
                End If
@@ -268,7 +268,7 @@ Friend Class AU4x6425
                ' Checks if working file opens correctly 
                readyState = My.Component.PreTest.GetWorkBook(Resources, oWorkBook, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
 
-               If Not readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.SUCCESS Then
+               If Not readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                    Return readyState
                End If
@@ -276,7 +276,7 @@ Friend Class AU4x6425
                ' Checks window workbook state
                readyState = My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
 
-               If Not readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.SUCCESS Then
+               If Not readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                    Return readyState
                End If
@@ -284,14 +284,14 @@ Friend Class AU4x6425
                ' Checks if Execel document is active.
                readyState = My.Component.PreTest.IsWorkBookActive(Resources, oWorkBook)
 
-               If Not readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.SUCCESS Then
+               If Not readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                    Return readyState
                End If
                ' Checks if the number of sheets is respected
                readyState = My.Component.PreTest.IsSheetNumberOK(Resources, oWorkBook, workbookManager.SheetsCount)
 
-               If Not readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.SUCCESS Then
+               If Not readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                    Return readyState
                End If
@@ -299,14 +299,14 @@ Friend Class AU4x6425
                ' Checks if the name of the sheets is respected
                readyState = My.Component.PreTest.IsSheetsNameOK(Resources, oWorkBook, workbookManager.SheetsNames)
 
-               If Not readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.SUCCESS Then
+               If Not readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                    Return readyState
                End If
                ' Checks if the comment is OK
                readyState = My.Component.PreTest.IsCommentOK(Resources, oWorkBook, workbookManager.CommentCells)
 
-               If Not readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.SUCCESS Then
+               If Not readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                    Return readyState
                End If
@@ -316,7 +316,7 @@ Friend Class AU4x6425
 
                ' Compares the current shapes with the picture recorded in InitComplete, before
                ' Test relies on finding it by that name.
-               If Not readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.SUCCESS Then
+               If Not readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                    Return readyState
                End If
@@ -369,7 +369,7 @@ Friend Class AU4x6425
                    TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
                    ' A score of 0 still returns SUCCESS. The ReadyState reports that the check
                    ' ran, not that the learner passed.
-                   Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.SUCCESS)
+                   Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                End If
 
                ' Grade Actualisation
@@ -394,7 +394,7 @@ Friend Class AU4x6425
                oShape = Nothing
            End Try
            TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-           Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.SUCCESS)
+           Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
        End Function
 
        'Phase TestComplete
@@ -407,11 +407,11 @@ Friend Class AU4x6425
                ' folders are closed before returning. A failed close returns its own state
                ' instead of ERR_NOK. Any other non-success state is returned without closing
                ' anything.
-               If Not readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.SUCCESS Then
-                   If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.ERR_NOK Then
+               If Not readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                   If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                        ' Check for correct closing of Open  files, and eventually displays a dialog box
                        Dim closeState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                       If Not closeState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.SUCCESS Then
+                       If Not closeState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                            TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                            Return closeState
                        End If
@@ -424,7 +424,7 @@ Friend Class AU4x6425
                readyState = My.Component.PreTest.IsInEditMode(Resources)
                ' The workbook is not closed while Excel is in edit mode, so this check comes
                ' before any closing.
-               If Not readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.SUCCESS Then
+               If Not readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                    Return readyState
                End If
@@ -436,7 +436,7 @@ Friend Class AU4x6425
                readyState = My.Component.TestComplete.CloseOtherFiles(Resources)
 
                ' Returns readyState if CloseOtherFiles fails
-               If Not readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.SUCCESS Then
+               If Not readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    ' Returning here skips restoring the user's settings and the final folder
                    ' check below.
                    TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
@@ -450,7 +450,7 @@ Friend Class AU4x6425
                readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
 
                ' Returns readyState if CloseAllFilesInJalralorFolders fails
-               If Not readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.SUCCESS Then
+               If Not readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    ' User settings are already restored at this point, so a failure here only
                    ' reports files still open in the folders.
                    TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -107,11 +107,11 @@ Friend Class AU4x6426
         Try
             'On test si l'application sur laquelle l'unité est exécuter est valide, si non 
             'la méthode retourne un état NonReady.
-            Dim readyState As Client.Plugin.Base.AssignedUnit.ReadyState = V2013.Excel.My.Component.PreInit.IsValidApplication(Resources)
+            Dim readyState As Client.Plugin.Base.AssignedUnit.ReadyState = V2013.Excel.AssignedUnits.My.Component.PreInit.IsValidApplication(Resources)
 
             ' Returning here skips CommonTasks and SaveUserParameters, so userParameters stays
             ' Nothing for this instance.
-            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'On trace la fin de la méthode
                 AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return readyState
@@ -122,9 +122,9 @@ Friend Class AU4x6426
             'record le nom de l'application
             Dim AppName As String = Resources.ApplicationProcessName
             'Desactivation des popups lors de l'ouverture d'un classeur 
-            V2013.Excel.My.Component.Preinit.CommonTasks(appName)
+            V2013.Excel.AssignedUnits.My.Component.Preinit.CommonTasks(appName)
             'Sauvegarde des réglages de l'utilisateur pour ne pas modifier la config
-            userParameters = V2013.Excel.My.Component.PreInit.SaveUserParameters()
+            userParameters = V2013.Excel.AssignedUnits.My.Component.PreInit.SaveUserParameters()
 
         Catch ex As Common.Exceptions.WindowsApplicationException
             'On trace la fin de la méthode
@@ -197,7 +197,7 @@ Friend Class AU4x6426
             'ouverture  FICHIER DE TRAVAIL
             '*************************
             'ouverture du fichier de travail
-            wbAmorce = V2013.Excel.My.Component.ApplicationManager.Application.Workbooks.Open(Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")))
+            wbAmorce = V2013.Excel.AssignedUnits.My.Component.ApplicationManager.Application.Workbooks.Open(Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")))
             ' Activating makes this the ActiveWorkbook. InitComplete and Test read the
             ' workbook through ActiveWorkbook rather than by path, so they depend on this
             ' call.
@@ -207,7 +207,7 @@ Friend Class AU4x6426
             If wbAmorce IsNot Nothing Then
                 ' Runs after Activate on the same object, so the window maximized is the one
                 ' showing the working file.
-                V2013.Excel.My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Microsoft.Office.Interop.Excel.XlWindowState.xlMaximized
+                V2013.Excel.AssignedUnits.My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Microsoft.Office.Interop.Excel.XlWindowState.xlMaximized
             End If
 
             '*************
@@ -215,7 +215,7 @@ Friend Class AU4x6426
             '*************
 
             'Fermeture des fichiers Template, GABARIT, EXEMPLE et AMORCE
-            V2013.Excel.My.Component.Init.FinalTasks(Paths(Resources))
+            V2013.Excel.AssignedUnits.My.Component.Init.FinalTasks(Paths(Resources))
 
         Catch ex As Common.Exceptions.WindowsApplicationException
             'On trace la fin de la méthode
@@ -267,7 +267,7 @@ Friend Class AU4x6426
         ' blocks, so errors reach the caller after the Excel references are cleared.
         Try
             'recuperation de l'objet classeur
-            wbWorkBook = V2013.Excel.My.Component.ApplicationManager.Application.ActiveWorkbook
+            wbWorkBook = V2013.Excel.AssignedUnits.My.Component.ApplicationManager.Application.ActiveWorkbook
 
             ' The comment on K9, the active cell G2, the sheet count and names and the shape
             ' list are all recorded here before the save. PreTest checks the learner's file
@@ -278,12 +278,12 @@ Friend Class AU4x6426
                 'Ajout des celulles avec commentaires  à la collection
                 workbookManager.CommentCells.Add(New KeyValuePair(Of Integer, String)(1, "K9"))
                 'Comment conditions d'utilisation 1 : test le commentaire de la cellule
-                V2013.Excel.My.Component.InitComplete.CreateComment(Resources, wbWorkBook, workbookManager.CommentCells)
+                V2013.Excel.AssignedUnits.My.Component.InitComplete.CreateComment(Resources, wbWorkBook, workbookManager.CommentCells)
 
                 'Ajout des celulles activées  à la collection
                 workbookManager.ActiveCells.Add(New KeyValuePair(Of Integer, String)(1, "G2"))
                 'Condition d'utilisation 1 : la cellule doit etre acitvée
-                V2013.Excel.My.Component.InitComplete.ActiveCell(Resources, wbWorkBook, workbookManager.ActiveCells)
+                V2013.Excel.AssignedUnits.My.Component.InitComplete.ActiveCell(Resources, wbWorkBook, workbookManager.ActiveCells)
 
                 'Enregistre le nombre de feuilles du classeur 
                 workbookManager.SheetsCount = wbWorkbook.Sheets.Count
@@ -331,7 +331,7 @@ Friend Class AU4x6426
                 workbookManager.Shape.Add(New KeyValuePair(Of String, Microsoft.Office.Core.MsoShapeType)(TextBoxName, Microsoft.Office.Core.MsoShapeType.msoTextBox))
 
                 'Enregistrement du classeur
-                V2013.Excel.My.Component.ApplicationManager.Application.ActiveWorkbook.Save()
+                V2013.Excel.AssignedUnits.My.Component.ApplicationManager.Application.ActiveWorkbook.Save()
 
             Catch ex As Common.Exceptions.WindowsApplicationException
                 'On trace la fin de la méthode
@@ -396,9 +396,9 @@ Friend Class AU4x6426
             '*****************
             'Exécution des tâches communes à toutes ou à plusieurs unités
             'applicative de le plate forme
-            readyState = V2013.Excel.My.Component.PreTest.CommonTasks(Resources)
+            readyState = V2013.Excel.AssignedUnits.My.Component.PreTest.CommonTasks(Resources)
             'test de la valeur de retour de la tache commune.
-            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'On trace la fin de la méthode
                 AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return readyState
@@ -407,15 +407,15 @@ Friend Class AU4x6426
             '*****************
             'Appel la FENETRE APPLICATION EXCEL
             '*****************
-            V2013.Excel.My.Component.ApplicationManager.Activate()
+            V2013.Excel.AssignedUnits.My.Component.ApplicationManager.Activate()
 
             '*****************
             'mode edition ou d'aperu après bouton pré test
             '*****************
-            readyState = V2013.Excel.My.Component.PreTest.IsInEditMode(Resources)
+            readyState = V2013.Excel.AssignedUnits.My.Component.PreTest.IsInEditMode(Resources)
             ' The edit mode check comes after the Excel window is activated, so it examines
             ' the window the learner is working in.
-            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'On trace la fin de la méthode
                 AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return readyState
@@ -424,10 +424,10 @@ Friend Class AU4x6426
             '*****************
             'OUVERTURE DU CLASSEUR
             '*****************
-            readyState = V2013.Excel.My.Component.PreTest.GetWorkBook(Resources, wbWorkBook, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
+            readyState = V2013.Excel.AssignedUnits.My.Component.PreTest.GetWorkBook(Resources, wbWorkBook, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
             ' wbWorkBook starts as Nothing and is passed to every later check. This call must
             ' therefore come before them.
-            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'On trace la fin de la méthode
                 AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return readyState
@@ -436,8 +436,8 @@ Friend Class AU4x6426
             '****************************************************
             'CLASSEUR MASQUÉ
             '****************************************************
-            readyState = V2013.Excel.My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
-            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            readyState = V2013.Excel.AssignedUnits.My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
+            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'On trace la fin de la méthode
                 AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return readyState
@@ -446,8 +446,8 @@ Friend Class AU4x6426
             '****************************************************
             'FEUILLE INACTIVE DU CLASSEUR
             '****************************************************
-            readyState = V2013.Excel.My.Component.PreTest.IsWorkBookActive(Resources, wbWorkBook)
-            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            readyState = V2013.Excel.AssignedUnits.My.Component.PreTest.IsWorkBookActive(Resources, wbWorkBook)
+            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'On trace la fin de la méthode
                 AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return readyState
@@ -456,10 +456,10 @@ Friend Class AU4x6426
             '****************************************************
             'NOMBRE DE FEUILLE DU CLASSEUR
             '****************************************************
-            readyState = V2013.Excel.My.Component.PreTest.IsSheetNumberOK(Resources, wbWorkBook, workbookManager.SheetsCount)
+            readyState = V2013.Excel.AssignedUnits.My.Component.PreTest.IsSheetNumberOK(Resources, wbWorkBook, workbookManager.SheetsCount)
             ' Uses the count captured in InitComplete. On an instance where InitComplete did
             ' not run, this value is 0.
-            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'On trace la fin de la méthode
                 AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return readyState
@@ -468,8 +468,8 @@ Friend Class AU4x6426
             '****************************************************
             'NOM DES FEUILLES DU CLASSEUR
             '****************************************************
-            readyState = V2013.Excel.My.Component.PreTest.IsSheetsNameOK(Resources, wbWorkBook, workbookManager.SheetsNames)
-            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            readyState = V2013.Excel.AssignedUnits.My.Component.PreTest.IsSheetsNameOK(Resources, wbWorkBook, workbookManager.SheetsNames)
+            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'On trace la fin de la méthode
                 AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return readyState
@@ -478,8 +478,8 @@ Friend Class AU4x6426
             '****************************************************
             'CONTENU DU COMMENTAIRE  LA CELLULE EST BIEN REMPLIE AVEC LA CONSIGNE
             '****************************************************
-            readyState = V2013.Excel.My.Component.PreTest.IsCommentOK(Resources, wbWorkBook, workbookManager.CommentCells)
-            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            readyState = V2013.Excel.AssignedUnits.My.Component.PreTest.IsCommentOK(Resources, wbWorkBook, workbookManager.CommentCells)
+            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'On trace la fin de la méthode
                 AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return readyState
@@ -488,9 +488,9 @@ Friend Class AU4x6426
             '****************************************************
             'LES DIFFERENTES SHAPES PRESENTES DANS CHAQUE SHEETS
             '****************************************************
-            readyState = V2013.Excel.My.Component.PreTest.IsShapeOK(Resources, wbWorkBook, 1, workbookManager.Shape)
+            readyState = V2013.Excel.AssignedUnits.My.Component.PreTest.IsShapeOK(Resources, wbWorkBook, 1, workbookManager.Shape)
             ' Sheet index 1 is the same sheet that InitComplete scanned and Test reads.
-            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'On trace la fin de la méthode
                 AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return readyState
@@ -554,7 +554,7 @@ Friend Class AU4x6426
             '*****************
             'RECUPERATION DU CLASSEUR
             '*****************
-            wbWorkBook = V2013.Excel.My.Component.ApplicationManager.Application.ActiveWorkbook
+            wbWorkBook = V2013.Excel.AssignedUnits.My.Component.ApplicationManager.Application.ActiveWorkbook
 
 
             '*****************
@@ -588,7 +588,7 @@ Friend Class AU4x6426
                 ' InitComplete. The comparison is exact on Single with no tolerance, so a
                 ' picture recorded at Left 48 and now at 48.75 already scores 0. Ready is
                 ' still returned because a wrong answer is a score, not a platform failure.
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             End If
 
@@ -606,7 +606,7 @@ Friend Class AU4x6426
                 ' front, so a picture at 2 and a text box at 1 means the text box is behind
                 ' and the attempt fails. Positions are checked first, so a learner who both
                 ' moved and reordered the shapes gets Html_Response_B, never Html_Response_A.
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             '*********
@@ -648,7 +648,7 @@ Friend Class AU4x6426
         'retournner une reponse valide
         '*********
         ' Validation de la classe lorsque l'utilisateur as répondu aux questions .
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -672,18 +672,18 @@ Friend Class AU4x6426
             '*****************
             'Exécution des tâches communes à toutes ou à plusieurs unités
             'applicative de le plate forme
-            readyState = V2013.Excel.My.Component.TestComplete.CommonTasks(Resources)
+            readyState = V2013.Excel.AssignedUnits.My.Component.TestComplete.CommonTasks(Resources)
             'test de l'editmode
-            If readyState.ReadyState <> readyState.ReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Teste de l'état de disponibilité
-                If (readyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.NotReady) Then
+                If (readyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko) Then
                     'Fermeture de touts les fichiers dans le répertoire SOURCE,TEMPLATE,GABARIT et EXEMPLE
-                    Dim ReadyState2 As Client.Plugin.Base.AssignedUnit.ReadyState = V2013.Excel.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
+                    Dim ReadyState2 As Client.Plugin.Base.AssignedUnit.ReadyState = V2013.Excel.AssignedUnits.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     ' readyState2 and ReadyState2 are the same local, since Visual Basic names
                     ' are not case sensitive. Files in the working and template folders are
                     ' closed only when the common tasks report NotReady. Any other non-Ready
                     ' state is returned with the files left open.
-                    If (readyState2.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready) Then
+                    If (readyState2.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                         'On trace la fin de la méthode
                         AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return ReadyState2
@@ -697,9 +697,9 @@ Friend Class AU4x6426
             '*****************
             'mode edition ou d'aperu après bouton pré test
             '*****************
-            readyState = V2013.Excel.My.Component.PreTest.IsInEditMode(Resources)
+            readyState = V2013.Excel.AssignedUnits.My.Component.PreTest.IsInEditMode(Resources)
             ' The same edit mode check as in PreTest, run again before any file is closed.
-            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'On trace la fin de la méthode
                 AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return readyState
@@ -709,15 +709,15 @@ Friend Class AU4x6426
             '*****************
             'FERMETURE DU FICHIER TRAVAIL
             '*****************
-            V2013.Excel.My.Component.TestComplete.CloseWorkingFile(Resources, 1, True)
+            V2013.Excel.AssignedUnits.My.Component.TestComplete.CloseWorkingFile(Resources, 1, True)
 
 
             '*****************
             'FERMETURE DES AUTRES FICHIERS
             '*****************
-            readyState = V2013.Excel.My.Component.TestComplete.CloseOtherFiles(Resources)
+            readyState = V2013.Excel.AssignedUnits.My.Component.TestComplete.CloseOtherFiles(Resources)
             ' Runs after the working file is closed, so CloseWorkingFile must stay before it.
-            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'On trace la fin de la méthode
                 AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 ' Returning here skips RestoreUserParameters and the final folder cleanup
@@ -729,16 +729,16 @@ Friend Class AU4x6426
             '*****************
             'RECUPERATION DES PARAMETRES DE L'UTILISATEUR
             '*****************
-            V2013.Excel.My.Component.TestComplete.RestoreUserParameters(userParameters)
+            V2013.Excel.AssignedUnits.My.Component.TestComplete.RestoreUserParameters(userParameters)
 
 
             '****************
             'FERMETURE DES FICHIERS TEMPLATE,GABARIT,EXEMPLE et AMORCE
             '****************
-            readyState = V2013.Excel.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
+            readyState = V2013.Excel.AssignedUnits.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
             ' The final cleanup runs after the user settings are restored. A failure here is
             ' returned after the restore has already happened.
-            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'On trace la fin de la méthode
                 AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return readyState

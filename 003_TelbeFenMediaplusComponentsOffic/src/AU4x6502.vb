@@ -116,7 +116,7 @@ Friend Class AU4x6502
             Dim objReadyState = My.Component.PreInit.IsValidApplication(Me.Resources)
             ' Any state other than Ready is returned at once, so the common tasks are skipped and
             ' no user parameters are saved.
-            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
 
@@ -181,7 +181,7 @@ Friend Class AU4x6502
             FolderInfos = New FolderInfos
 
             FolderInfos.SourceFolder = Me.Paths.SourceFilePath
-            FolderInfos.DestinationFolder = Me.Paths.Item(Me.Resources)
+            FolderInfos.DestinationFolder = Me.Paths.WorkingFolder(Me.Resources)
 
             FileInfos = New FileInfos(Resources.GetStringValue("File_SourceName_1"), Me.Resources.GetStringValue("File_DestinationName_1"))
 
@@ -198,7 +198,7 @@ Friend Class AU4x6502
 
             If Not objWBDestination Is Nothing Then My.Component.ApplicationManager.Application.ActiveWindow.WindowState = -4137
 
-            My.Component.Init.FinalTasks(Me.Paths.Item(Me.Resources))
+            My.Component.Init.FinalTasks(Me.Paths.WorkingFolder(Me.Resources))
 
         Catch ex As WindowsApplicationException
 
@@ -343,7 +343,7 @@ Friend Class AU4x6502
             ' Each check returns the first non-Ready state it finds, so later checks run only
             ' after earlier ones passed; the sheet checks use objWorkBook, which GetWorkBook
             ' fills.
-            If objRsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If objRsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return objRsReadyState
@@ -352,42 +352,42 @@ Friend Class AU4x6502
             My.Component.ApplicationManager.Activate()
 
             objRsReadyState = My.Component.PreTest.IsInEditMode(Me.Resources)
-            If objRsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If objRsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return objRsReadyState
             End If
 
             objRsReadyState = My.Component.PreTest.GetWorkBook(Me.Resources, objWorkBook, Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Me.Paths)
-            If objRsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If objRsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return objRsReadyState
             End If
 
             objRsReadyState = My.Component.PreTest.IsWorkBookHide(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1"))
-            If objRsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If objRsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return objRsReadyState
             End If
 
             objRsReadyState = My.Component.PreTest.IsWorkBookActive(Me.Resources, objWorkBook)
-            If objRsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If objRsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return objRsReadyState
             End If
 
             objRsReadyState = My.Component.PreTest.IsSheetNumberOK(Me.Resources, objWorkBook, Me.workbookManager.SheetsCount)
-            If objRsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If objRsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return objRsReadyState
             End If
 
             objRsReadyState = My.Component.PreTest.IsSheetsNameOK(Me.Resources, objWorkBook, Me.workbookManager.SheetsNames)
-            If objRsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If objRsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return objRsReadyState
@@ -395,14 +395,14 @@ Friend Class AU4x6502
 
             ' Sheet 1 is the same sheet whose C4:C8 text was recorded in InitComplete.
             objRsReadyState = My.Component.PreTest.HasModifiedCells(Me.Resources, objWorkBook.Sheets.Item(1), Me.workbookManager.CellsReferenceText, My.Component.PreTest.ValueType.TEXT)
-            If objRsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If objRsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return objRsReadyState
             End If
 
             objRsReadyState = My.Component.PreTest.IsCommentOK(Me.Resources, objWorkBook, Me.workbookManager.CommentCells)
-            If objRsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If objRsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return objRsReadyState
@@ -469,14 +469,14 @@ Friend Class AU4x6502
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
 
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             ElseIf numCustomList2 <> 0 And numCustomList1 = 0 Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B")
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
 
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             Else
                 result.Score = 100
                 result.Message = Resources.HtmlWellDone
@@ -502,7 +502,7 @@ Friend Class AU4x6502
 
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
 
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -518,16 +518,16 @@ Friend Class AU4x6502
         Try
 
             Dim objRsReadyState = My.Component.TestComplete.CommonTasks(Me.Resources)
-            If objRsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If objRsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' A Closed state still triggers closing the files in the working and template
                 ' folders before the state is returned.
-                If objRsReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Closed Then
+                If objRsReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
 
-                    objRsReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.Item(Me.Resources),
+                    objRsReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources),
                                                                                           Me.Paths.TemplateFolder(Me.Resources),
                                                                                           Me.Resources)
-                    If objRsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                    If objRsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return objRsReadyState
@@ -540,7 +540,7 @@ Friend Class AU4x6502
 
             ' The custom lists are deleted only after the edit-mode check returns Ready.
             objRsReadyState = My.Component.PreTest.IsInEditMode(Me.Resources)
-            If objRsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If objRsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return objRsReadyState
@@ -557,7 +557,7 @@ Friend Class AU4x6502
             My.Component.TestComplete.CloseWorkingFile(Me.Resources, 1, True)
 
             objRsReadyState = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If objRsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If objRsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return objRsReadyState
@@ -567,8 +567,8 @@ Friend Class AU4x6502
             ' without a non-Ready state.
             My.Component.TestComplete.RestoreUserParameters(Me.userParameters)
 
-            objRsReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.Item(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-            If objRsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            objRsReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+            If objRsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return objRsReadyState

@@ -6,7 +6,7 @@ Imports TelbeFen.Mediaplus.Components.Office.V2013.Excel.AssignedUnits.Tools
 
 
 Class AU4x6508
-    Inherits TelbeFen.Mediaplus.Components.Office.V2013.Excel.AssignedUnitModel
+    Inherits TelbeFen.Mediaplus.Components.Office.V2013.Excel.AssignedUnits.AssignedUnitModel
 
 #Region "Déclarations"
     Private userParameters As Tools.UserParameters
@@ -229,7 +229,7 @@ Class AU4x6508
                         .Buttons = MessageBoxButtons.OK
                         .Icon = MessageBoxIcon.Warning
                     End With
-                    result = New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Warning, newMessageBoxContent)
+                    result = New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko, newMessageBoxContent)
                     Return result
                 End If
             Next
@@ -349,7 +349,7 @@ Class AU4x6508
             ' other non-Ok state is returned without cleanup.
             If lReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' verifier le cas de workbook a fermer 
-                If lReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Error Then
+                If lReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim readyState2 As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
                     If readyState2.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")

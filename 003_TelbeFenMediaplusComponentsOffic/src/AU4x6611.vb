@@ -92,7 +92,7 @@ Friend Class AU4x6611
             inReadyState = My.Component.PreInit.IsValidApplication(Resources)
             ' If the running program is not the expected one, the state is returned before
             ' user parameters are saved.
-            If inReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.OK Then
+            If inReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return inReadyState
             End If
@@ -179,13 +179,13 @@ Friend Class AU4x6611
             ioWorkbook = ApplicationManager.Application.ActiveWorkbook
             'On affecte les cellules en commentaire
             workbookManager.CommentCells.Add(New KeyValuePair(Of Integer, String)(1, "K79"))
-            CreateComment(Resources, ioWorkbook, workbookManager.CommentCells)
+            My.Component.InitComplete.CreateComment(Resources, ioWorkbook, workbookManager.CommentCells)
 
             'On affecte les cellules a activer
             workbookManager.ActiveCells.Add(New KeyValuePair(Of Integer, String)(2, "A1"))
             ' Sheet 2 is given A1 and sheet 1 is given A29.
             workbookManager.ActiveCells.Add(New KeyValuePair(Of Integer, String)(1, "A29"))
-            ActiveCell(Resources, ioWorkbook, workbookManager.ActiveCells)
+            My.Component.InitComplete.ActiveCell(Resources, ioWorkbook, workbookManager.ActiveCells)
             ' Scrolling to row 29 matches the A29 selection on the first sheet.
             ApplicationManager.Application.ActiveWindow.ScrollRow = 29
 
@@ -233,15 +233,15 @@ Friend Class AU4x6611
         Dim ioWorkbook As Ex.Workbook = Nothing
         Try
             ioReadyState = My.Component.PreTest.CommonTasks(Resources)
-            If ioReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.OK Then
+            If ioReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ioReadyState
             End If
 
             ApplicationManager.Activate()
 
-            ioReadyState = IsInEditMode(Resources)
-            If ioReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.OK Then
+            ioReadyState = My.Component.PreTest.IsInEditMode(Resources)
+            If ioReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ioReadyState
             End If
@@ -249,39 +249,39 @@ Friend Class AU4x6611
             ' The remaining checks use ioWorkbook, so the workbook must be found here first.
             ' Each check compares against a baseline captured in InitComplete, so InitComplete
             ' must have run before PreTest.
-            ioReadyState = GetWorkBook(Resources, ioWorkbook, Paths.WorkingFile(Resources, DirectCast(Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1")), Paths)
-            If ioReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.OK Then
+            ioReadyState = My.Component.PreTest.GetWorkBook(Resources, ioWorkbook, Paths.WorkingFile(Resources, DirectCast(Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1")), Paths)
+            If ioReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ioReadyState
             End If
 
-            ioReadyState = IsWorkBookHide(Resources, DirectCast(Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
-            If ioReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.OK Then
+            ioReadyState = My.Component.PreTest.IsWorkBookHide(Resources, DirectCast(Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            If ioReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ioReadyState
             End If
 
-            ioReadyState = IsWorkBookActive(Resources, ioWorkbook)
-            If ioReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.OK Then
+            ioReadyState = My.Component.PreTest.IsWorkBookActive(Resources, ioWorkbook)
+            If ioReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ioReadyState
             End If
 
             ' The sheet count and names must still match what InitComplete recorded.
-            ioReadyState = IsSheetNumberOK(Resources, ioWorkbook, workbookManager.SheetsCount)
-            If ioReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.OK Then
+            ioReadyState = My.Component.PreTest.IsSheetNumberOK(Resources, ioWorkbook, workbookManager.SheetsCount)
+            If ioReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ioReadyState
             End If
 
-            ioReadyState = IsSheetsNameOK(Resources, ioWorkbook, workbookManager.SheetsNames)
-            If ioReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.OK Then
+            ioReadyState = My.Component.PreTest.IsSheetsNameOK(Resources, ioWorkbook, workbookManager.SheetsNames)
+            If ioReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ioReadyState
             End If
 
-            ioReadyState = IsCommentOK(Resources, ioWorkbook, workbookManager.CommentCells)
-            If ioReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.OK Then
+            ioReadyState = My.Component.PreTest.IsCommentOK(Resources, ioWorkbook, workbookManager.CommentCells)
+            If ioReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ioReadyState
             End If
@@ -289,8 +289,8 @@ Friend Class AU4x6611
             ' The B32:D32 headers on the first sheet are compared as text with the values
             ' captured in InitComplete. Test matches field names against those same values, so
             ' an edited header would make the field checks meaningless.
-            ioReadyState = HasModifiedCells(Resources, ioWorkbook.Sheets(1), workbookManager.CellsReferenceText, My.Component.PreTest.ValueType.TEXT)
-            If ioReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.OK Then
+            ioReadyState = My.Component.PreTest.HasModifiedCells(Resources, ioWorkbook.Sheets(1), workbookManager.CellsReferenceText, My.Component.PreTest.ValueType.TEXT)
+            If ioReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ioReadyState
             End If
@@ -520,7 +520,7 @@ Friend Class AU4x6611
             ioCommon = Nothing
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.OK)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.Ok)
     End Function
 
     ''' <summary>
@@ -536,21 +536,21 @@ Friend Class AU4x6611
             ' When the common tasks report KO, files in the working folders are closed first.
             ' If that close fails, its own state is returned; otherwise KO is returned by the
             ' check that follows.
-            If iReadyState.ReadyState = AssignedUnit.ReadyState.enuReadyState.KO Then
+            If iReadyState.ReadyState = AssignedUnit.ReadyState.enuReadyState.Ko Then
                 Dim iCloseReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                If iCloseReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.OK Then
+                If iCloseReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                     TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                     Return iCloseReadyState
                 End If
             End If
 
-            If iReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.OK Then
+            If iReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return iReadyState
             End If
 
             iReadyState = My.Component.PreTest.IsInEditMode(Resources)
-            If iReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.OK Then
+            If iReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return iReadyState
             End If
@@ -561,7 +561,7 @@ Friend Class AU4x6611
             My.Component.TestComplete.CloseWorkingFile(Resources, 1, True)
 
             iReadyState = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If iReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.OK Then
+            If iReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return iReadyState
             End If
@@ -570,7 +570,7 @@ Friend Class AU4x6611
             My.Component.TestComplete.RestoreUserParameters(userParameters)
 
             iReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-            If iReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.OK Then
+            If iReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return iReadyState
             End If

@@ -88,7 +88,7 @@ Friend Class AU4x6615
             readyState = My.Component.PreInit.IsValidApplication(Resources)
             ' The first non-Ready state is returned as is, and the remaining setup does not
             ' run.
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return readyState
             End If
@@ -285,7 +285,7 @@ Friend Class AU4x6615
 
             ' Tasks which are common to all Application Assigned Unit
             Dim pretestReadyState As AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks(Resources)
-            If pretestReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If pretestReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return pretestReadyState
             End If
@@ -296,7 +296,7 @@ Friend Class AU4x6615
             ' Veifiy if Excel is in Edit Mode
             ' ---------------------------------
             readyState = My.Component.PreTest.IsInEditMode(Resources)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
@@ -304,7 +304,7 @@ Friend Class AU4x6615
             ' Get the Workbook
             ' ----------------
             readyState = My.Component.PreTest.GetWorkBook(Resources, wb, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
@@ -312,7 +312,7 @@ Friend Class AU4x6615
             ' Verify if the Workbook is hide
             ' ------------------------------
             readyState = My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
@@ -320,35 +320,35 @@ Friend Class AU4x6615
             ' Verify if the Workbook is active
             ' --------------------------------
             readyState = My.Component.PreTest.IsWorkBookActive(Resources, wb)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
 
             readyState = My.Component.PreTest.IsSheetNumberOK(Resources, wb, workbookManager.SheetsCount)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
 
             readyState = My.Component.PreTest.IsSheetsNameOK(Resources, wb, workbookManager.SheetsNames)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
 
             readyState = My.Component.PreTest.HasModifiedCells(Resources, wb.Sheets(2), headerCells, My.Component.PreTest.ValueType.TEXT)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
 
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
             readyState = My.Component.PreTest.IsCommentOK(Resources, wb, workbookManager.CommentCells)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
@@ -356,7 +356,7 @@ Friend Class AU4x6615
             ' Test reads PivotTables.Item(1) on sheet 2, so the pivot table count is checked
             ' first.
             readyState = My.Component.PreTest.IsPivotTableNumberOK(Resources, wb.Sheets(2))
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
@@ -426,7 +426,7 @@ Friend Class AU4x6615
                 result.Message = Resources.GetStringValue("Html_Response_A")
 
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             If (pivotTable.Slicers.Count <> 2) Then
@@ -435,7 +435,7 @@ Friend Class AU4x6615
                 result.Message = Resources.GetStringValue("Html_Response_B").Replace("#1", pivotTable.Slicers.Count.ToString)
 
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'récupération du nom du slicer des videos
@@ -452,7 +452,7 @@ Friend Class AU4x6615
                     result.Score = 0
                     result.Message = Resources.GetStringValue("Html_Response_C")
                     Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
 
 
@@ -488,7 +488,7 @@ Friend Class AU4x6615
                 result.Message = Resources.GetStringValue("Html_Response_D")
 
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' The list is reused for the second slicer and was already reordered by the
@@ -505,7 +505,7 @@ Friend Class AU4x6615
                 result.Message = Resources.GetStringValue("Html_Response_E")
 
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_E")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Full marks only after both slicers have passed.
@@ -537,7 +537,7 @@ Friend Class AU4x6615
 
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
 
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -639,13 +639,13 @@ Friend Class AU4x6615
 
             ' Common tasks for all the AU
             Dim commonTestCompleteReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Resources)
-            If commonTestCompleteReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If commonTestCompleteReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Files in the working and template folders are closed only when the common
                 ' state is Failed. Other non-Ready states return without closing anything.
-                If commonTestCompleteReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Failed Then
+                If commonTestCompleteReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     'Close all opened window in jalralor folders
                     Dim closeAllFileReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If closeAllFileReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                    If closeAllFileReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return closeAllFileReadyState
                     End If
@@ -657,7 +657,7 @@ Friend Class AU4x6615
             ' Veifiy if Excel is in Edit Mode
             ' ---------------------------------
             commonTestCompleteReadyState = My.Component.PreTest.IsInEditMode(Resources)
-            If commonTestCompleteReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If commonTestCompleteReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return commonTestCompleteReadyState
             End If
@@ -666,7 +666,7 @@ Friend Class AU4x6615
 
             ' Close other files opened
             commonTestCompleteReadyState = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If commonTestCompleteReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If commonTestCompleteReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return commonTestCompleteReadyState
             End If
@@ -678,7 +678,7 @@ Friend Class AU4x6615
             'Close all opened window in jalralor folders
             ' -------------------------------------
             commonTestCompleteReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-            If commonTestCompleteReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If commonTestCompleteReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return commonTestCompleteReadyState
             End If

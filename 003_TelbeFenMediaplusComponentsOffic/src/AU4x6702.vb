@@ -79,7 +79,7 @@ Class AU4x6702
         Try
             Dim ReadyState As AssignedUnit.ReadyState = My.Component.PreInit.IsValidApplication(Me.Resources)
 
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Done Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return ReadyState
             End If
@@ -276,7 +276,7 @@ Class AU4x6702
             ' cannot run while a cell is being edited.
             readyState = My.Component.PreTest.CommonTasks(Me.Resources)
 
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Done Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return readyState
             End If
@@ -285,7 +285,7 @@ Class AU4x6702
 
             readyState = My.Component.PreTest.IsInEditMode(Me.Resources)
 
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Done Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return readyState
             End If
@@ -293,19 +293,19 @@ Class AU4x6702
             ' GetWorkBook fills workBook. Every later check depends on it, so this must stay
             ' ahead of them.
             readyState = My.Component.PreTest.GetWorkBook(Me.Resources, workBook, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Done Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return readyState
             End If
 
             readyState = My.Component.PreTest.IsWorkBookHide(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1"))
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Done Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return readyState
             End If
 
             readyState = My.Component.PreTest.IsWorkBookActive(Me.Resources, workBook)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Done Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return readyState
             End If
@@ -313,25 +313,25 @@ Class AU4x6702
             ' The count is checked before the names, against the snapshot taken in
             ' InitComplete.
             readyState = My.Component.PreTest.IsSheetNumberOK(Me.Resources, workBook, workbookManager.SheetsCount)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Done Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return readyState
             End If
 
             readyState = My.Component.PreTest.IsSheetsNameOK(Me.Resources, workBook, workbookManager.SheetsNames)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Done Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return readyState
             End If
 
             readyState = My.Component.PreTest.IsSheetActive(Me.Resources, CType(workBook.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet))
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Done Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return readyState
             End If
 
             readyState = My.Component.PreTest.IsCommentOK(Me.Resources, workBook, workbookManager.CommentCells)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Done Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return readyState
             End If
@@ -339,19 +339,19 @@ Class AU4x6702
             ' B5:B6 must be non-empty, valid, and still show the text recorded in
             ' InitComplete. The learner may change B4 but not these cells.
             readyState = My.Component.PreTest.IsEmptyCell(Me.Resources, CType(workBook.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet), {"B5:B6"})
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Done Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return readyState
             End If
 
             readyState = My.Component.PreTest.IsValidCell(Me.Resources, CType(workBook.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet), {"B5:B6"})
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Done Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return readyState
             End If
 
             readyState = My.Component.PreTest.HasModifiedCells(Of String, String)(Me.Resources, CType(workBook.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet), workbookManager.CellsReferenceText, My.Component.PreTest.ValueType.TEXT)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Done Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return readyState
             End If
@@ -422,7 +422,7 @@ Class AU4x6702
                 TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_A")
                 ' A wrong answer still returns Done; failure is reported only through
                 ' result.Score and result.Message.
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Done)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Checked before the value test so that an error result gets its own message
@@ -431,7 +431,7 @@ Class AU4x6702
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Done)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Excel stores times as fractions of a day, so 26:04:00 is (26 + 4/60) / 24 =
@@ -442,7 +442,7 @@ Class AU4x6702
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Done)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' The value alone cannot tell the display formats apart. Under a plain h:mm:ss
@@ -453,7 +453,7 @@ Class AU4x6702
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_D")
                 TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_D")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Done)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             result.Score = 100
@@ -478,7 +478,7 @@ Class AU4x6702
 
         TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Ok")
 
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Done)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 #End Region
 
@@ -503,10 +503,10 @@ Class AU4x6702
             ' Wait and Done take different paths. On Wait, all files in the working and
             ' template folders are closed before Wait is returned. On any other state,
             ' including Wait, user parameters are not restored.
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Done Then
-                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Wait Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim closeState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-                    If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Done Then
+                    If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                         Return closeState
                     End If
@@ -518,14 +518,14 @@ Class AU4x6702
             ' Files are closed only after edit mode is left, because Excel refuses workbook
             ' operations while a cell is in edit mode.
             readyState = My.Component.PreTest.IsInEditMode(Me.Resources)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Done Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return readyState
             End If
             My.Component.TestComplete.CloseWorkingFile(Me.Resources, 1, True)
 
             readyState = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Done Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return readyState
             End If
@@ -536,7 +536,7 @@ Class AU4x6702
             ' The folder sweep runs after the working file and other files have been closed
             ' and the user parameters restored.
             readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Done Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return readyState
             End If

@@ -137,7 +137,7 @@ Public Overrides Function PreInit() As AssignedUnit.ReadyState
     Try
 
         Dim readyState As AssignedUnit.ReadyState = My.Component.PreInit.IsValidApplication(Me.Resources)
-        If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+        If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
             FinTrace(Me.GetType.ToString, "PreInit")
             Return readyState
         End If
@@ -310,7 +310,7 @@ Public Overrides Function PreTest() As AssignedUnit.ReadyState
     DebutTrace(Me.GetType.ToString, "PreTest")
     Try
         readyState = My.Component.PreTest.CommonTasks(Me.Resources)
-        If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+        If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
             FinTrace(Me.GetType.ToString, "PreTest")
             Return readyState
         End If
@@ -319,7 +319,7 @@ Public Overrides Function PreTest() As AssignedUnit.ReadyState
 
         readyState = My.Component.PreTest.IsInEditMode(Me.Resources)
 
-        If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+        If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
             FinTrace(Me.GetType.ToString, "PreTest")
             Return readyState
         End If
@@ -328,35 +328,35 @@ Public Overrides Function PreTest() As AssignedUnit.ReadyState
         ' this call must stay before them.
         readyState = My.Component.PreTest.GetWorkBook(Me.Resources, workbook, Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Paths)
 
-        If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+        If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
             FinTrace(Me.GetType.ToString, "PreTest")
             Return readyState
         End If
 
         readyState = My.Component.PreTest.IsWorkBookHide(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1"))
 
-        If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+        If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
             FinTrace(Me.GetType.ToString, "PreTest")
             Return readyState
         End If
 
         readyState = My.Component.PreTest.IsWorkBookActive(Me.Resources, workbook)
 
-        If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+        If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
             FinTrace(Me.GetType.ToString, "PreTest")
             Return readyState
         End If
 
         ' Controle du nombre de feuilles
         readyState = My.Component.PreTest.IsSheetNumberOK(Me.Resources, workbook, workbookManager.SheetsCount)
-        If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+        If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
             FinTrace(Me.GetType.ToString, "PreTest")
             Return readyState
         End If
 
         ' Controle des noms des feuilles
         readyState = My.Component.PreTest.IsSheetsNameOK(Me.Resources, workbook, workbookManager.SheetsNames)
-        If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+        If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
             FinTrace(Me.GetType.ToString, "PreTest")
             Return readyState
         End If
@@ -364,7 +364,7 @@ Public Overrides Function PreTest() As AssignedUnit.ReadyState
         'Vérification que la feuille à examiner est la feuille active
         ' Controle placement sur la feuille 1
         readyState = My.Component.PreTest.IsSheetActive(Me.Resources, CType(workbook.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet))
-        If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+        If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
             FinTrace(Me.GetType.ToString, "PreTest")
             Return readyState
         End If
@@ -373,7 +373,7 @@ Public Overrides Function PreTest() As AssignedUnit.ReadyState
         ' verification de la présence du commentaire dans toutes les cellules autorisées
         ' (voir doc IsCommentOK) Cellules concernées : D8,K84,G21
         readyState = My.Component.PreTest.IsCommentOK(Me.Resources, workbook, workbookManager.CommentCells)
-        If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+        If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
             FinTrace(Me.GetType.ToString, "PreTest")
             Return readyState
         End If
@@ -382,21 +382,21 @@ Public Overrides Function PreTest() As AssignedUnit.ReadyState
         ' B1 is checked for being filled, valid and of DateTime type here because Test
         ' casts the B1 value to DateTime without checking it again.
         readyState = My.Component.PreTest.IsEmptyCell(Me.Resources, CType(workbook.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet), "B1")
-        If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+        If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
             FinTrace(Me.GetType.ToString, "PreTest")
             Return readyState
         End If
 
         'vérification que la formule de la cellule B1 ssoit valide
         readyState = My.Component.PreTest.IsValidCell(Me.Resources, CType(workbook.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet), "B1")
-        If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+        If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
             FinTrace(Me.GetType.ToString, "PreTest")
             Return readyState
         End If
 
         'vérification que la cellule B1 est de type "DateTime"
         readyState = My.Component.PreTest.TypeCellsOk(Me.Resources, CType(workbook.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet), New String() {"B1"}, "DateTime", False)
-        If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+        If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
             FinTrace(Me.GetType.ToString, "PreTest")
             Return readyState
         End If
@@ -444,7 +444,7 @@ Public Overrides Function Test(ByRef result As AssignedUnit.Result) As AssignedU
             result.Score = 0
             result.Message = Me.Resources.GetStringValue("Html_Response_A")
             FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-            Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+            Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
         End If
 
         ' Vérification que la formule entrée ne retourne pas d'erreurs.
@@ -453,7 +453,7 @@ Public Overrides Function Test(ByRef result As AssignedUnit.Result) As AssignedU
             result.Score = 0
             result.Message = Me.Resources.GetStringValue("Html_Response_B")
             FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-            Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+            Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
         End If
 
         ' Both error checks give Response_B. They run before the value comparison so that
@@ -463,7 +463,7 @@ Public Overrides Function Test(ByRef result As AssignedUnit.Result) As AssignedU
             result.Score = 0
             result.Message = Me.Resources.GetStringValue("Html_Response_B")
             FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-            Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+            Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
         End If
 
         ' The TypeOf test comes first so that CType on B2 cannot throw. The comparison is
@@ -477,7 +477,7 @@ Public Overrides Function Test(ByRef result As AssignedUnit.Result) As AssignedU
             result.Score = 0
             result.Message = Me.Resources.GetStringValue("Html_Response_C")
             FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-            Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+            Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
         End If
 
         ' Reached only when B2 has a formula, no error value, and the expected date.
@@ -501,7 +501,7 @@ Public Overrides Function Test(ByRef result As AssignedUnit.Result) As AssignedU
     End Try
 
     FinTrace(Me.GetType.ToString, "Test", "Ok")
-    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
 End Function 'Test
 
@@ -517,16 +517,16 @@ Public Overrides Function TestComplete() As AssignedUnit.ReadyState
     Try
 
         Dim readyState As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Me.Resources)
-        If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+        If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
             ' Only an Error state from CommonTasks closes the folder files before
             ' returning; any other non-Ready state returns with the files left open.
-            If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.[Error] Then
+            If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                 Dim cafe As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(
                     Paths(Me.Resources),
                     Paths.TemplateFolder(Resources),
                     Me.Resources
                     )
-                If cafe.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                If cafe.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     FinTrace(Me.GetType.ToString, "TestComplete")
                     Return cafe
                 End If
@@ -538,7 +538,7 @@ Public Overrides Function TestComplete() As AssignedUnit.ReadyState
         ' Checked before any file is closed; a non-Ready state here returns with the
         ' working file still open.
         readyState = My.Component.PreTest.IsInEditMode(Me.Resources)
-        If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+        If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
             FinTrace(Me.GetType.ToString, "TestComplete")
             Return readyState
         End If
@@ -551,7 +551,7 @@ Public Overrides Function TestComplete() As AssignedUnit.ReadyState
         )
 
         readyState = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-        If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+        If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
             FinTrace(Me.GetType.ToString, "TestComplete")
             Return readyState
         End If
@@ -569,7 +569,7 @@ Public Overrides Function TestComplete() As AssignedUnit.ReadyState
             Paths.TemplateFolder(Resources),
             Me.Resources
             )
-        If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+        If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
             FinTrace(Me.GetType.ToString, "TestComplete")
             Return readyState
         End If

@@ -79,7 +79,7 @@ Friend Class AU4x6704
         Tools.TraceHelp.DebutTrace(Me.GetType.ToString, "PreInit")
         Try
             Dim result As ReadyState = My.Component.PreInit.IsValidApplication(Me.Resources)
-            If result.ReadyState <> ReadyState.EnuReadyState.Succeeded Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return result
             End If
@@ -104,7 +104,7 @@ Friend Class AU4x6704
     Public Overrides Function Init() As AssignedUnit.ReadyState
         Dim sourceFileInfos As PluginComponent.FileInfos = Nothing
         Dim folderInfos As PluginComponent.FolderInfos = Nothing
-        Dim activeWorkbook As excel.Workbook = Nothing
+        Dim activeWorkbook As Microsoft.Office.Interop.Excel.Workbook = Nothing
         Tools.TraceHelp.DebutTrace(Me.GetType.ToString, "Init")
         Try
             folderInfos = New PluginComponent.FolderInfos
@@ -118,7 +118,7 @@ Friend Class AU4x6704
             activeWorkbook = My.Component.ApplicationManager.Application.Workbooks.Open(Me.Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")))
             activeWorkbook.Activate()
             If Not activeWorkbook Is Nothing Then
-                My.Component.ApplicationManager.Application.ActiveWindow.WindowState = excel.XlWindowState.xlMaximized
+                My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Microsoft.Office.Interop.Excel.XlWindowState.xlMaximized
             End If
             My.Component.Init.FinalTasks(Me.Paths(Me.Resources))
         Catch wae As WindowsApplicationException
@@ -144,7 +144,7 @@ Friend Class AU4x6704
     ''' count and names as the reference for PreTest.
     ''' </summary>
     Public Overrides Function InitComplete() As AssignedUnit.ReadyState
-        Dim activeWorkbook As excel.Workbook = Nothing
+        Dim activeWorkbook As Microsoft.Office.Interop.Excel.Workbook = Nothing
         Tools.TraceHelp.DebutTrace(Me.GetType.ToString, "InitComplete")
         Try
             activeWorkbook = My.Component.ApplicationManager.Application.ActiveWorkbook
@@ -163,7 +163,7 @@ Friend Class AU4x6704
             ' Recorded after the setup, so PreTest compares against the prepared workbook.
             WorkbookManager.SheetsCount = activeWorkbook.Sheets.Count
             For i As Integer = 1 To activeWorkbook.Sheets.Count
-                WorkbookManager.SheetsNames.Add(CType(activeWorkbook.Sheets(i), excel.Worksheet).Name)
+                WorkbookManager.SheetsNames.Add(CType(activeWorkbook.Sheets(i), Microsoft.Office.Interop.Excel.Worksheet).Name)
             Next
             ' Saved so that the prepared state is on disk before the learner starts.
             My.Component.ApplicationManager.Application.ActiveWorkbook.Save()
@@ -191,59 +191,59 @@ Friend Class AU4x6704
     ''' </summary>
     Public Overrides Function PreTest() As AssignedUnit.ReadyState
         Dim result As ReadyState
-        Dim activeWorkbook As excel.Workbook = Nothing
+        Dim activeWorkbook As Microsoft.Office.Interop.Excel.Workbook = Nothing
         Tools.TraceHelp.DebutTrace(Me.GetType.ToString, "PreTest")
         Try
             result = My.Component.PreTest.CommonTasks(Resources)
-            If result.ReadyState <> ReadyState.EnuReadyState.Succeeded Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
             ' Excel is brought to the front before the edit-mode check.
             My.Component.ApplicationManager.Activate()
             result = My.Component.PreTest.IsInEditMode(Resources)
-            If result.ReadyState <> ReadyState.EnuReadyState.Succeeded Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
             result = My.Component.PreTest.GetWorkBook(Resources, activeWorkbook, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If result.ReadyState <> ReadyState.EnuReadyState.Succeeded Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
             result = My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
-            If result.ReadyState <> ReadyState.EnuReadyState.Succeeded Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
             result = My.Component.PreTest.IsWorkBookActive(Resources, activeWorkbook)
-            If result.ReadyState <> ReadyState.EnuReadyState.Succeeded Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
             result = My.Component.PreTest.IsSheetNumberOK(Resources, activeWorkbook, WorkbookManager.SheetsCount)
-            If result.ReadyState <> ReadyState.EnuReadyState.Succeeded Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
             result = My.Component.PreTest.IsSheetsNameOK(Resources, activeWorkbook, WorkbookManager.SheetsNames)
-            If result.ReadyState <> ReadyState.EnuReadyState.Succeeded Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
             ' Sheet 2 must be active, the sheet Test grades.
-            result = My.Component.PreTest.IsSheetActive(Resources, CType(activeWorkbook.Sheets(2), excel.Worksheet))
-            If result.ReadyState <> ReadyState.EnuReadyState.Succeeded Then
+            result = My.Component.PreTest.IsSheetActive(Resources, CType(activeWorkbook.Sheets(2), Microsoft.Office.Interop.Excel.Worksheet))
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
             result = My.Component.PreTest.IsCommentOK(Resources, activeWorkbook, Me.workbookManager.CommentCells)
-            If result.ReadyState <> ReadyState.EnuReadyState.Succeeded Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
             result = My.Component.PreTest.IsValidCell(Resources, activeWorkbook.ActiveSheet, New String() {"C33:C77"})
-            If (result.ReadyState <> ReadyState.EnuReadyState.Succeeded) Then
+            If (result.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
@@ -268,9 +268,9 @@ Friend Class AU4x6704
     ''' message, and the method still returns Succeeded.
     ''' </summary>
     Public Overrides Function Test(ByRef result As AssignedUnit.Result) As AssignedUnit.ReadyState
-        Dim activeWorkbook As excel.Workbook = Nothing
-        Dim activeSheet As excel.Worksheet = Nothing
-        Dim activeCell As excel.Range = Nothing
+        Dim activeWorkbook As Microsoft.Office.Interop.Excel.Workbook = Nothing
+        Dim activeSheet As Microsoft.Office.Interop.Excel.Worksheet = Nothing
+        Dim activeCell As Microsoft.Office.Interop.Excel.Range = Nothing
         Dim common As New Tools.Common
         Dim nbCriteria As Integer
 
@@ -447,7 +447,7 @@ Friend Class AU4x6704
 
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
 
-        Return New ReadyState(ReadyState.EnuReadyState.Succeeded)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
     End Function
 
     ''' <summary>
@@ -459,12 +459,12 @@ Friend Class AU4x6704
         Tools.TraceHelp.DebutTrace(Me.GetType.ToString, "TestComplete")
         Try
             result = My.Component.TestComplete.CommonTasks(Resources)
-            If result.ReadyState <> ReadyState.EnuReadyState.Succeeded Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' Only Failed triggers the close; other non-success states are returned as
                 ' they are.
-                If result.ReadyState = ReadyState.EnuReadyState.Failed Then
+                If result.ReadyState = ReadyState.EnuReadyState.Ko Then
                     result = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If result.ReadyState <> ReadyState.EnuReadyState.Succeeded Then
+                    If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return result
                     End If
@@ -474,13 +474,13 @@ Friend Class AU4x6704
             End If
             ' Files are closed only when Excel is not in edit mode.
             result = My.Component.PreTest.IsInEditMode(Resources)
-            If result.ReadyState <> ReadyState.EnuReadyState.Succeeded Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return result
             End If
             My.Component.TestComplete.CloseWorkingFile(Resources, 1, True)
             result = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If result.ReadyState <> ReadyState.EnuReadyState.Succeeded Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return result
             End If
@@ -488,7 +488,7 @@ Friend Class AU4x6704
             ' before the final close of all files in the folders.
             My.Component.TestComplete.RestoreUserParameters(Me.userParameters)
             result = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-            If result.ReadyState <> ReadyState.EnuReadyState.Succeeded Then
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return result
             End If
@@ -543,7 +543,7 @@ Friend Class AU4x6704
     ''' <param name="numberRowColumnB"> Le numéro de la ligne de la colonne B où il faut rentrer le nom de la devise. </param>
     ''' <param name="numberRowColumnC"> Les numéros des lignes de la colonne C où il faut rentrer la devise. </param>
     ''' <returns>Un booleen.</returns>
-    Private Function isCorrectCondition(ByVal splitFunction As String, ByVal cell As excel.Range, ByVal sheet As excel.Worksheet, ByVal separator As String, ByVal numberRowColumnB As Integer, ByVal numberRowColumnC() As Integer) As Boolean
+    Private Function isCorrectCondition(ByVal splitFunction As String, ByVal cell As Microsoft.Office.Interop.Excel.Range, ByVal sheet As Microsoft.Office.Interop.Excel.Worksheet, ByVal separator As String, ByVal numberRowColumnB As Integer, ByVal numberRowColumnC() As Integer) As Boolean
         Tools.TraceHelp.DebutTrace(Me.GetType.ToString, "isCorrectCondition")
         Try
             ' Three forms count as a correct condition: a comparison with the quoted text of B
@@ -581,7 +581,7 @@ Friend Class AU4x6704
     ''' <param name="separator">Le séparateur ";".</param>
     ''' <param name="cellReference">Le string de la reference de la cellule à verifier.</param>
     ''' <returns>Un booleen.</returns>
-    Private Function isWriteCriteria(ByVal splitFunction As String, ByVal cell As excel.Range, ByVal sheet As excel.Worksheet, ByVal separator As String, ByVal cellReference As String) As Boolean
+    Private Function isWriteCriteria(ByVal splitFunction As String, ByVal cell As Microsoft.Office.Interop.Excel.Range, ByVal sheet As Microsoft.Office.Interop.Excel.Worksheet, ByVal separator As String, ByVal cellReference As String) As Boolean
         Tools.TraceHelp.DebutTrace(Me.GetType.ToString, "isWriteCriteria")
         Try
             ' Parentheses are dropped so that a condition written as (c33="...") still
@@ -638,7 +638,7 @@ Friend Class AU4x6704
     ''' <param name="firstArgument">Le premier argument qui est l'indice start de la boucle du tableau.</param>
     ''' <param name="secondArgument">Le deuxième argument qui est l'indice de fin de la boucle du tableau.</param>
     ''' <returns>Un booleen.</returns>
-    Private Function isCorrectFirstCriteriaIf(ByVal splitFunction() As String, ByVal cell As excel.Range, ByVal sheet As excel.Worksheet, ByVal separator As String, ByVal firstArgument As Integer, ByVal secondArgument As Integer) As Boolean
+    Private Function isCorrectFirstCriteriaIf(ByVal splitFunction() As String, ByVal cell As Microsoft.Office.Interop.Excel.Range, ByVal sheet As Microsoft.Office.Interop.Excel.Worksheet, ByVal separator As String, ByVal firstArgument As Integer, ByVal secondArgument As Integer) As Boolean
         ' Rows of column C accepted as references for the B9 group and the B16 group
         ' respectively.
         Dim numberRowColumnC1() As Integer = {33, 35, 37, 47, 51, 66, 67}
@@ -712,11 +712,11 @@ Friend Class AU4x6704
     ''' <param name="sheet">La feuille active.</param>
     ''' <param name="formulaCellF33">Le string correspondant à la formule en F33.</param>
     ''' <returns>Un booleen.</returns>
-    Private Function isCorrectPaste(ByVal sheet As excel.Worksheet, ByVal formulaCellF33 As String, ByVal common As Tools.Common) As Boolean
+    Private Function isCorrectPaste(ByVal sheet As Microsoft.Office.Interop.Excel.Worksheet, ByVal formulaCellF33 As String, ByVal common As Tools.Common) As Boolean
         Dim formulaCellRange As String = String.Empty
-        Dim cellRange As excel.Range = Nothing
+        Dim cellRange As Microsoft.Office.Interop.Excel.Range = Nothing
         cellRange = sheet.Range("F34:F77")
-        Dim rangeCell As excel.Range = Nothing
+        Dim rangeCell As Microsoft.Office.Interop.Excel.Range = Nothing
         For Each rangeCell In cellRange
             formulaCellRange = common.SimplifiedSigns(rangeCell.Formula.ToString.ToLower)
             ' Each copy must equal F33's formula with only "c33" moved to its own row, e.g.
@@ -743,7 +743,7 @@ Friend Class AU4x6704
         result.Score = 0
         result.Message = Resources.GetStringValue(response)
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, nameFunction, response)
-        Return New ReadyState(ReadyState.EnuReadyState.Succeeded)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
     End Function
 
 

@@ -63,7 +63,7 @@ Class AU4x6705
             ' On a non-OK state, this returns before SaveUserParameters, leaving
             ' _userParameters as Nothing. TestComplete later passes that field to
             ' RestoreUserParameters.
-            If l_preInitAUReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If l_preInitAUReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return l_preInitAUReturn
             End If
@@ -217,7 +217,7 @@ Class AU4x6705
             ' Checks run in a fixed order, and the first non-OK state is returned unchanged,
             ' skipping the rest.
             preTestAUReturn = My.Component.PreTest.CommonTasks(Resources)
-            If preTestAUReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If preTestAUReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return preTestAUReturn
             End If
@@ -225,7 +225,7 @@ Class AU4x6705
             My.Component.ApplicationManager.Activate()
 
             preTestAUReturn = My.Component.PreTest.IsInEditMode(Resources)
-            If preTestAUReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If preTestAUReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return preTestAUReturn
             End If
@@ -233,34 +233,34 @@ Class AU4x6705
             ' myWorkbook is Nothing until this call, and every check below reads it, so this
             ' call must stay ahead of them.
             preTestAUReturn = My.Component.PreTest.GetWorkBook(Resources, myWorkbook, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If preTestAUReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If preTestAUReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return preTestAUReturn
             End If
 
             preTestAUReturn = My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
-            If preTestAUReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If preTestAUReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return preTestAUReturn
             End If
 
 
             preTestAUReturn = My.Component.PreTest.IsWorkBookActive(Resources, myWorkbook)
-            If preTestAUReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If preTestAUReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return preTestAUReturn
             End If
 
             'Check if the workbook has the same number of sheets as the original one.
             preTestAUReturn = My.Component.PreTest.IsSheetNumberOK(Resources, myWorkbook, _workbookManager.SheetsCount)
-            If preTestAUReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If preTestAUReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return preTestAUReturn
             End If
 
             'Check if the workbook contains all the sheets with the good names
             preTestAUReturn = My.Component.PreTest.IsSheetsNameOK(Resources, myWorkbook, _workbookManager.SheetsNames)
-            If preTestAUReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If preTestAUReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return preTestAUReturn
             End If
@@ -268,13 +268,13 @@ Class AU4x6705
 
             ' This uses the same sheet index 3 as InitComplete and Test.
             preTestAUReturn = My.Component.PreTest.IsSheetActive(Resources, CType(myWorkbook.Sheets(3), XL.Worksheet))
-            If preTestAUReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If preTestAUReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return preTestAUReturn
             End If
 
             preTestAUReturn = My.Component.PreTest.IsCommentOK(Resources, myWorkbook, _workbookManager.CommentCells)
-            If preTestAUReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If preTestAUReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return preTestAUReturn
             End If
@@ -283,7 +283,7 @@ Class AU4x6705
             preTestAUReturn = My.Component.PreTest.IsValidCell(Resources, CType(myWorkbook.Sheets(3), XL.Worksheet), {"E7"})
             ' Test writes probe numbers into E7, so E7 must remain a cell the learner can
             ' modify.
-            If preTestAUReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If preTestAUReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return preTestAUReturn
             End If
@@ -293,7 +293,7 @@ Class AU4x6705
             preTestAUReturn = My.Component.PreTest.TypeCellsOk(Resources, CType(myWorkbook.Sheets(3), XL.Worksheet), {"E7"}, "Double", False)
             ' E7 must hold a Double, matching the numeric values Test writes and
             ' isTextConditionOK converts.
-            If preTestAUReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If preTestAUReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return preTestAUReturn
             End If
@@ -302,7 +302,7 @@ Class AU4x6705
             preTestAUReturn = My.Component.PreTest.HasModifiedCells(Resources, CType(myWorkbook.Sheets(3), XL.Worksheet), _workbookManager.CellsReferenceFormula, My.Component.PreTest.ValueType.FORMULA)
             ' E7's formula must equal the one recorded in InitComplete; otherwise the exercise
             ' input has been changed.
-            If preTestAUReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If preTestAUReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return preTestAUReturn
             End If
@@ -360,7 +360,7 @@ Class AU4x6705
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_A")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' The error value is checked before the formula text is read or any probe is
@@ -370,7 +370,7 @@ Class AU4x6705
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_G")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_G")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'Supress all characters that editor could add
@@ -388,7 +388,7 @@ Class AU4x6705
                 result.Message = Resources.GetStringValue("Html_Response_F")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_F")
                 result.Score = 0
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'Check if 600 and 1200 won't be interpreted have been used
@@ -398,7 +398,7 @@ Class AU4x6705
                 result.Message = Resources.GetStringValue("Html_Response_E")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_E")
                 result.Score = 0
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'First case
@@ -408,21 +408,21 @@ Class AU4x6705
             ' isTextConditionOK has already set result.Message, so only the score is set here.
             If isTextConditionOK(CurrentCellFormat, CurrentCellValue, result) = False Then
                 result.Score = 0
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'Second case
             CurrentSheet.Range("E7").Value = 650
             If isTextConditionOK(CurrentCellFormat, CurrentCellValue, result) = False Then
                 result.Score = 0
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'Thirs case
             CurrentSheet.Range("E7").Value = 1250
             If isTextConditionOK(CurrentCellFormat, CurrentCellValue, result) = False Then
                 result.Score = 0
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Reached only when all three probes pass. E7 has been restored after each probe.
@@ -448,7 +448,7 @@ Class AU4x6705
             svgObject = Nothing
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     Public Overrides Function TestComplete() As Client.Plugin.Base.AssignedUnit.ReadyState
@@ -456,13 +456,13 @@ Class AU4x6705
         Try
 
             Dim testCompleteAUReturn As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Resources)
-            If testCompleteAUReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If testCompleteAUReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On Ko, files in the folders are closed before returning Ko. If that close
                 ' fails, its own state is returned instead of the Ko.
                 If testCompleteAUReturn.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim l_assignedUnitTestCompleteKo As Client.Plugin.Base.AssignedUnit.ReadyState
                     l_assignedUnitTestCompleteKo = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If l_assignedUnitTestCompleteKo.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+                    If l_assignedUnitTestCompleteKo.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return l_assignedUnitTestCompleteKo
                     End If
@@ -471,7 +471,7 @@ Class AU4x6705
                 Return testCompleteAUReturn
             End If
             testCompleteAUReturn = My.Component.PreTest.IsInEditMode(Resources)
-            If testCompleteAUReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If testCompleteAUReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return testCompleteAUReturn
             End If
@@ -479,7 +479,7 @@ Class AU4x6705
             My.Component.TestComplete.CloseWorkingFile(Resources, 1, True)
 
             testCompleteAUReturn = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If testCompleteAUReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If testCompleteAUReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return testCompleteAUReturn
             End If
@@ -490,7 +490,7 @@ Class AU4x6705
             My.Component.TestComplete.RestoreUserParameters(_userParameters)
 
             testCompleteAUReturn = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-            If testCompleteAUReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
+            If testCompleteAUReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return testCompleteAUReturn
             End If

@@ -110,7 +110,7 @@ Friend Class AU4x6706
             ' If the host application does not pass this check, the returned state ends PreInit.
             ' CommonTasks, SaveUserParameters and the base PreInit are then not reached.
             objReadyState = My.Component.PreInit.IsValidApplication(Resources)
-            If objReadyState.ReadyState <> ReadyState.EnuReadyState.True Then
+            If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return objReadyState
             End If
@@ -284,7 +284,7 @@ Friend Class AU4x6706
                 ' The checks run in a fixed order and the first state that is not True is
                 ' returned. The learner sees one problem at a time, and each later check can
                 ' assume the earlier ones passed.
-                If objReadyState.ReadyState <> ReadyState.EnuReadyState.True Then
+                If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                     TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                     Return objReadyState
                 End If
@@ -293,7 +293,7 @@ Friend Class AU4x6706
 
                 '------ Is the workbook is in Edit mode?
                 objReadyState = My.Component.PreTest.IsInEditMode(Resources)
-                If objReadyState.ReadyState <> ReadyState.EnuReadyState.True Then
+                If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                     TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                     Return objReadyState
                 End If
@@ -302,35 +302,35 @@ Friend Class AU4x6706
                 objReadyState = My.Component.PreTest.GetWorkBook(Resources, wkb, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
                 ' GetWorkBook fills wkb by reference, and every check below uses it. It must stay
                 ' ahead of them.
-                If objReadyState.ReadyState <> ReadyState.EnuReadyState.True Then
+                If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                     TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                     Return objReadyState
                 End If
 
                 '------ Is the workbook hidden?
                 objReadyState = My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
-                If objReadyState.ReadyState <> ReadyState.EnuReadyState.True Then
+                If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                     TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                     Return objReadyState
                 End If
 
                 '------ Is the workbook the active one?
                 objReadyState = My.Component.PreTest.IsWorkBookActive(Resources, wkb)
-                If objReadyState.ReadyState <> ReadyState.EnuReadyState.True Then
+                If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                     TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                     Return objReadyState
                 End If
 
                 '------ Did the user add/delete one or more sheets?
                 objReadyState = My.Component.PreTest.IsSheetNumberOK(Resources, wkb, workbookManager.SheetsCount)
-                If objReadyState.ReadyState <> ReadyState.EnuReadyState.True Then
+                If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                     TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                     Return objReadyState
                 End If
 
                 '------ Did the user renamed or changed position of one or more sheets?
                 objReadyState = My.Component.PreTest.IsSheetsNameOK(Resources, wkb, workbookManager.SheetsNames)
-                If objReadyState.ReadyState <> ReadyState.EnuReadyState.True Then
+                If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                     TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                     Return objReadyState
                 End If
@@ -340,7 +340,7 @@ Friend Class AU4x6706
                 objReadyState = My.Component.PreTest.IsSheetActive(Resources, wkb.Sheets.Item(2))
                 ' Sheet 2 is the sheet that Test grades. This check must run before IsValidCell,
                 ' which reads wkb.ActiveSheet.
-                If objReadyState.ReadyState <> ReadyState.EnuReadyState.True Then
+                If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                     TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                     Return objReadyState
                 End If
@@ -349,7 +349,7 @@ Friend Class AU4x6706
                 'Is the comment still attached to the cell(ref : WorkbookManager)?     '
                 '-----------------------------------------------------------------------'
                 objReadyState = My.Component.PreTest.IsCommentOK(Resources, wkb, workbookManager.CommentCells)
-                If objReadyState.ReadyState <> ReadyState.EnuReadyState.True Then
+                If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                     TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                     Return objReadyState
                 End If
@@ -362,7 +362,7 @@ Friend Class AU4x6706
                 objReadyState = My.Component.PreTest.IsValidCell(Resources, wkb.ActiveSheet, {"C33:C77", "E33:E77"})
                 ' These are the same ranges the graded formulas must reference: C33:C77 as
                 ' criteria range and E33:E77 as sum range.
-                If objReadyState.ReadyState <> ReadyState.EnuReadyState.True Then
+                If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                     TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                     Return objReadyState
                 End If
@@ -408,12 +408,12 @@ Friend Class AU4x6706
                 ' result.Message. B82 is examined only once B81 passes, so the message always
                 ' names the first failing cell.
                 TraceHelp.FinTrace(Me.GetType().ToString, "Test", result.Message)
-                Return New ReadyState(ReadyState.EnuReadyState.True)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
             '2nd expected response
             If checkCellB82content(result, wksProjetConso) = False Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "Test", result.Message)
-                Return New ReadyState(ReadyState.EnuReadyState.True)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
             ' The full score is given only when both cells pass every check. No partial score
             ' exists.
@@ -434,7 +434,7 @@ Friend Class AU4x6706
             wksProjetConso = Nothing
         End Try
         TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Ok")
-        Return New ReadyState(ReadyState.EnuReadyState.True)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
     End Function
     ''' <summary>
     ''' Ensures that the unit has returned to a state compatible with the sequence prior to running the TestComplete process
@@ -446,14 +446,14 @@ Friend Class AU4x6706
             'Start the CommonTasks process
             Dim objReadyState As ReadyState
             objReadyState = My.Component.TestComplete.CommonTasks(Resources)
-            If (objReadyState.ReadyState <> ReadyState.EnuReadyState.True) Then
+            If (objReadyState.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 ' Only a False state triggers closing the files in the unit folders before
                 ' returning. Any other state that is not True is returned as it is. If that
                 ' cleanup fails, its state is returned instead of the one from CommonTasks.
-                If (objReadyState.ReadyState = ReadyState.EnuReadyState.False) Then
+                If (objReadyState.ReadyState = ReadyState.EnuReadyState.Ko) Then
                     Dim objReadyState2 As ReadyState
                     objReadyState2 = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If (objReadyState2.ReadyState <> ReadyState.EnuReadyState.True) Then
+                    If (objReadyState2.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                         TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                         Return objReadyState2
                     End If
@@ -466,7 +466,7 @@ Friend Class AU4x6706
                 '******************************
                 objReadyState = My.Component.PreTest.IsInEditMode(Resources)
                 ' Edit mode is checked before any file is closed.
-                If objReadyState.ReadyState <> ReadyState.EnuReadyState.True Then
+                If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                     TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                     Return objReadyState
                 End If
@@ -480,7 +480,7 @@ Friend Class AU4x6706
                 objReadyState = My.Component.TestComplete.CloseOtherFiles(Resources)
                 ' The working file is closed first, then the other files. User parameters are
                 ' restored only after CloseOtherFiles succeeds, and the folder sweep comes last.
-                If objReadyState.ReadyState <> ReadyState.EnuReadyState.True Then
+                If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                     TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                     Return objReadyState
                 End If
@@ -492,7 +492,7 @@ Friend Class AU4x6706
                 '----- case # 3* : close all files in AU folders
                 '******************************
                 objReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                If (objReadyState.ReadyState <> ReadyState.EnuReadyState.True) Then
+                If (objReadyState.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                     TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                     Return objReadyState
                 End If

@@ -47,7 +47,7 @@ Friend Class AU4x6708
             Dim result As AssignedUnit.ReadyState = My.Component.PreInit.IsValidApplication(Resources)
             ' A non-Ready state is returned as is, and the common tasks and parameter save are
             ' skipped.
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return result
             End If
@@ -227,7 +227,7 @@ Friend Class AU4x6708
             ' Each check returns its state at the first one that is not Ready, so later checks can
             ' rely on the earlier ones. The checks that use ourWorkBook come after GetWorkBook has
             ' filled it in.
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyState
             End If
@@ -237,56 +237,56 @@ Friend Class AU4x6708
 
             'Vérifier si on est en mode édition-------------
             ReadyState = My.Component.PreTest.IsInEditMode(Resources)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyState
             End If
 
             'Vérifier si le fichier Workbook existe------
             ReadyState = My.Component.PreTest.GetWorkBook(Resources, ourWorkBook, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyState
             End If
 
             'Vérifier si le fichier Workbook est masqué
             ReadyState = My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyState
             End If
 
             'Vérifier si le fichier Workbook est actif-----------
             ReadyState = My.Component.PreTest.IsWorkBookActive(Resources, ourWorkBook)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyState
             End If
 
             'Vérifier si le nombre de feuilles est correcte
             ReadyState = My.Component.PreTest.IsSheetNumberOK(Resources, ourWorkBook, workbookManager.SheetsCount)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyState
             End If
 
             'Vérifier si la sequence de feuilles est correcte
             ReadyState = My.Component.PreTest.IsSheetsNameOK(Resources, ourWorkBook, workbookManager.SheetsNames)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyState
             End If
 
             '->Verifier si commentaire existent
             ReadyState = My.Component.PreTest.IsCommentOK(Resources, ourWorkBook, workbookManager.CommentCells)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyState
             End If
 
             '->Vérifier si les cellules sont actives -----------
             ReadyState = My.Component.PreTest.IsValidCell(Resources, CType(ourWorkBook.Sheets.Item(3), Xl.Worksheet), New String() {"E4:E6"})
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyState
             End If
@@ -294,7 +294,7 @@ Friend Class AU4x6708
             ' Runs last, after the workbook, sheet count, sheet names, comments and cell range
             ' have all been confirmed.
             ReadyState = My.Component.PreTest.HasModifiedCells(Of String, Double)(Resources, CType(ourWorkBook.Sheets.Item(3), Xl.Worksheet), workbookManager.CellsReferenceValue, My.Component.PreTest.ValueType.NUMERIC)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ReadyState
             End If
@@ -356,7 +356,7 @@ Friend Class AU4x6708
                     ' A wrong answer is not a failure of the step. Every scored outcome returns
                     ' Ready and carries its result in Score and Message, and only exceptions leave
                     ' without a result.
-                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
                 cpt1 += 1
             Loop
@@ -377,7 +377,7 @@ Friend Class AU4x6708
                     result.Score = 0
                     result.Message = Resources.GetStringValue("Html_Response_B")
                     TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
 
                 ' A cell still holding the value at the same position in groupToCheck gets
@@ -387,7 +387,7 @@ Friend Class AU4x6708
                     result.Score = 0
                     result.Message = Resources.GetStringValue("Html_Response_C")
                     TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
                 cpt2 += 1
             Loop
@@ -410,7 +410,7 @@ Friend Class AU4x6708
                     result.Score = 0
                     result.Message = Resources.GetStringValue("Html_Response_B")
                     TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
                 cpt3 += 1
             Loop
@@ -443,7 +443,7 @@ Friend Class AU4x6708
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     ''' <summary> Phase de post-test </summary>
@@ -457,11 +457,11 @@ Friend Class AU4x6708
             ' files in the product folders and returns the Warning. Any other state is returned at
             ' once and nothing is closed.
             Select Case ReadyState.ReadyState
-                Case AssignedUnit.ReadyState.EnuReadyState.Ready
+                Case AssignedUnit.ReadyState.EnuReadyState.Ok
 
-                Case AssignedUnit.ReadyState.EnuReadyState.Warning
+                Case AssignedUnit.ReadyState.EnuReadyState.Ko
                     Dim closeState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                    If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return closeState
                     End If
@@ -476,7 +476,7 @@ Friend Class AU4x6708
 
             ' Poursuite du traitement de TestComplete
             ReadyState = My.Component.PreTest.IsInEditMode(Resources)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return ReadyState
             End If
@@ -485,7 +485,7 @@ Friend Class AU4x6708
             My.Component.TestComplete.CloseWorkingFile(Resources, My.Component.TestComplete.Action.Disregard, True)
 
             ReadyState = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return ReadyState
             End If
@@ -495,7 +495,7 @@ Friend Class AU4x6708
             My.Component.TestComplete.RestoreUserParameters(userParameters)
 
             ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return ReadyState
             End If

@@ -466,7 +466,7 @@ Friend Class AU4x6710
             If ReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On an Error state the files in the working folders are still closed before
                 ' the state is returned. Other non-Ok states return without closing anything.
-                If ReadyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.[Error] Then
+                If ReadyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If ReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
@@ -528,7 +528,7 @@ Friend Class AU4x6710
         Try
             ' Only a non-empty value that is not a Double is rejected, so an empty F4 passes.
             ' Text, booleans and dates fail.
-            If cell.Value(Type.Missing) IsNot Nothing And Not TypeOf cell.Value(Type.Missing) Is Double Then
+            If cell.Value(System.Type.Missing) IsNot Nothing And Not TypeOf cell.Value(System.Type.Missing) Is Double Then
                 With myMessageBoxContent
                     .Message = unitResources.GetStringValue("General_Message_D")
                     .Title = unitResources.GetStringValue("MessageBox_Title_Warning")

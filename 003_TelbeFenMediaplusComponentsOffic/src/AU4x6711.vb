@@ -73,7 +73,7 @@ Friend Class AU4x6711
 			Dim objState As ReadyState = My.Component.PreInit.IsValidApplication(Me.Resources)
 			' An early return skips MyBase.PreInit, so the base phase only runs once the
 			' application is valid.
-			If objState.ReadyState <> ReadyState.EnuReadyState.OK Then
+			If objState.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
 				Return objState
 			End If
@@ -217,7 +217,7 @@ Friend Class AU4x6711
 		Try
 
 			val = My.Component.PreTest.CommonTasks(Me.Resources)
-			If val.ReadyState <> ReadyState.EnuReadyState.OK Then
+			If val.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
 				Return val
 			End If
@@ -227,49 +227,49 @@ Friend Class AU4x6711
 
 			'on vérifie si la cellule est en mode d'édition
 			val = My.Component.PreTest.IsInEditMode(Me.Resources)
-			If val.ReadyState <> ReadyState.EnuReadyState.OK Then
+			If val.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
 				Return val
 			End If
 
 			'Recuperation du classeur
 			val = My.Component.PreTest.GetWorkBook(Me.Resources, workbook, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-			If val.ReadyState <> ReadyState.EnuReadyState.OK Then
+			If val.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
 				Return val
 			End If
 
 			'verifier que le classeur n'est pas masqué
 			val = My.Component.PreTest.IsWorkBookHide(Me.Resources, Resources.GetStringValue("File_DestinationName_1"))
-			If val.ReadyState <> ReadyState.EnuReadyState.OK Then
+			If val.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
 				Return val
 			End If
 
 			'verifier que le classeur est activé 
 			val = My.Component.PreTest.IsWorkBookActive(Me.Resources, workbook)
-			If val.ReadyState <> ReadyState.EnuReadyState.OK Then
+			If val.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
 				Return val
 			End If
 
 			'verifier que le nombre de feuilles est correcte
 			val = My.Component.PreTest.IsSheetNumberOK(Me.Resources, workbook, workbookManager.SheetsCount)
-			If val.ReadyState <> ReadyState.EnuReadyState.OK Then
+			If val.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
 				Return val
 			End If
 
 			'verifier sheet name
 			val = My.Component.PreTest.IsSheetsNameOK(Me.Resources, workbook, workbookManager.SheetsNames)
-			If val.ReadyState <> ReadyState.EnuReadyState.OK Then
+			If val.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
 				Return val
 			End If
 
 			'verifier que le commentaire est correcte
 			val = My.Component.PreTest.IsCommentOK(CType(Resources, Client.Plugin.Base.V1.ResourceManager), workbook, workbookManager.CommentCells)
-			If val.ReadyState <> ReadyState.EnuReadyState.OK Then
+			If val.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
 				Return val
 			End If
@@ -277,21 +277,21 @@ Friend Class AU4x6711
 			' H4, the header row B7:I7 and the header column A8:A17 frame the B8:I17 body that
 			' Test expects to hold an array formula, with A7 at the corner.
 			val = My.Component.PreTest.IsValidCell(Me.Resources, CType(workbook.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet), New String() {"H4", "B7:I7", "A8:A17"})
-			If val.ReadyState <> ReadyState.EnuReadyState.OK Then
+			If val.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
 				Return val
 			End If
 
 			' Vérification du formule
 			val = My.Component.PreTest.HasModifiedCells(Of String, String)(Resources, CType(workbook.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet), workbookManager.CellsReferenceFormula, My.Component.PreTest.ValueType.FORMULA)
-			If val.ReadyState <> ReadyState.EnuReadyState.OK Then
+			If val.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
 				Return val
 			End If
 
 			' Tests sur le type des cellules
 			val = My.Component.PreTest.TypeCellsOk(Resources, CType(workbook.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet), New String() {"B7:I7", "A8:A17"}, "Double", False)
-			If val.ReadyState <> ReadyState.EnuReadyState.OK Then
+			If val.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
 				Return val
 			End If
@@ -344,14 +344,14 @@ Friend Class AU4x6711
 				result.Score = 0
 				result.Message = [Resources].GetStringValue("Html_Response_A")
 				TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_A")
-				Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+				Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 			End If
 
 			If common.IsXLCVErr(ccCellFormulaExam) Then
 				result.Score = 0
 				result.Message = [Resources].GetStringValue("Html_Response_B")
 				TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
-				Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+				Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 			End If
 
 			' The $ signs are removed after upper-casing, so absolute and relative forms
@@ -365,7 +365,7 @@ Friend Class AU4x6711
 				result.Score = 0
 				result.Message = [Resources].GetStringValue("Html_Response_C")
 				TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_C")
-				Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+				Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 			End If
 
 			ccCellFrmlaUser = worksheet.Range("B8")
@@ -376,7 +376,7 @@ Friend Class AU4x6711
 				result.Score = 0
 				result.Message = [Resources].GetStringValue("Html_Response_D")
 				TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_D")
-				Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+				Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 			End If
 
 			' The expected function name depends on the Excel UI language and is upper-cased,
@@ -387,7 +387,7 @@ Friend Class AU4x6711
 				result.Score = 0
 				result.Message = [Resources].GetStringValue("Html_Response_D")
 				TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_D")
-				Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+				Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 			End If
 
 			' The index skips "=", the function name and "(" to read the first argument. For a
@@ -397,7 +397,7 @@ Friend Class AU4x6711
 				result.Score = 0
 				result.Message = [Resources].GetStringValue("Html_Response_E")
 				TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_E")
-				Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+				Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 			End If
 
 			' The formula must end with E4 as its last argument followed directly by the
@@ -406,7 +406,7 @@ Friend Class AU4x6711
 				result.Score = 0
 				result.Message = [Resources].GetStringValue("Html_Response_F")
 				TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_F")
-				Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+				Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 			End If
 
 			ccCellFrmlaRange = worksheet.Range("B8:I17")
@@ -418,7 +418,7 @@ Friend Class AU4x6711
 				result.Score = 0
 				result.Message = [Resources].GetStringValue("Html_Response_G")
 				TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_G")
-				Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+				Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 			End If
 
 			' The score is all or nothing: 100 only when every check above passed.
@@ -447,7 +447,7 @@ Friend Class AU4x6711
 
 		TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
 
-		Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.OK)
+		Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 	End Function
 
 	''' <summary>Post-test de la classe étudiant.</summary>
@@ -460,13 +460,13 @@ Friend Class AU4x6711
 
 			totorValOK = My.Component.TestComplete.CommonTasks(Me.Resources)
 
-			If totorValOK.ReadyState <> ReadyState.EnuReadyState.OK Then
+			If totorValOK.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				' Only a NOK state closes the files in the working folders before returning. A
 				' failure of that close takes priority over the NOK state, and other non-OK
 				' states return with the files left open.
-				If totorValOK.ReadyState = ReadyState.EnuReadyState.NOK Then
+				If totorValOK.ReadyState = ReadyState.EnuReadyState.Ko Then
 					closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-					If closeState.ReadyState <> ReadyState.EnuReadyState.OK Then
+					If closeState.ReadyState <> ReadyState.EnuReadyState.Ok Then
 						TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
 						Return closeState
 					End If
@@ -477,7 +477,7 @@ Friend Class AU4x6711
 
 			'on vérifie si la cellule est en mode d'édition
 			totorValOK = My.Component.PreTest.IsInEditMode(Me.Resources)
-			If totorValOK.ReadyState <> ReadyState.EnuReadyState.OK Then
+			If totorValOK.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
 				Return totorValOK
 			End If
@@ -487,7 +487,7 @@ Friend Class AU4x6711
 			My.Component.TestComplete.CloseWorkingFile(Resources, 1, True)
 
 			totorValOK = My.Component.TestComplete.CloseOtherFiles(Resources)
-			If totorValOK.ReadyState <> ReadyState.EnuReadyState.OK Then
+			If totorValOK.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
 				Return totorValOK
 			End If
@@ -497,7 +497,7 @@ Friend Class AU4x6711
 			My.Component.TestComplete.RestoreUserParameters(userParameters)
 
 			totorValOK = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-			If totorValOK.ReadyState <> ReadyState.EnuReadyState.OK Then
+			If totorValOK.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
 				Return totorValOK
 			End If

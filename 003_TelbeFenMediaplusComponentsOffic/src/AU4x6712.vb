@@ -83,7 +83,7 @@ Friend Class AU4x6712
             ' A non-Ready result returns before CommonTasks, so no user settings are saved in that
             ' case.
             Dim result As AssignedUnit.ReadyState = My.Component.PreInit.IsValidApplication(Resources)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return result
             End If
@@ -280,7 +280,7 @@ Friend Class AU4x6712
             ' Checks run in a fixed order and the first non-Ready result is returned. The order
             ' therefore decides which message the learner sees when several checks would fail.
             Dim result As AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks(Resources)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
@@ -291,7 +291,7 @@ Friend Class AU4x6712
             ' Checked after Activate so the edit-mode test applies to the application just brought
             ' forward.
             result = My.Component.PreTest.IsInEditMode(Resources)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
@@ -300,7 +300,7 @@ Friend Class AU4x6712
             result = My.Component.PreTest.GetWorkBook(Resources, workBook,
                                                       Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
             ' The file name here must match the one copied and opened in Init.
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
@@ -308,35 +308,35 @@ Friend Class AU4x6712
 
             ' Permet de savoir si le workbook est masqué
             result = My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
 
             ' Test si la fenêtre est bien active
             result = My.Component.PreTest.IsWorkBookActive(Resources, workBook)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
 
             ' Contrôle du nombre de feuilles
             result = My.Component.PreTest.IsSheetNumberOK(Resources, workBook, workbookManager.SheetsCount)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
 
             ' Contrôle des noms des feuilles du workBook
             result = My.Component.PreTest.IsSheetsNameOK(Resources, workBook, workbookManager.SheetsNames)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
 
             ' Contrôle des commentaires
             result = My.Component.PreTest.IsCommentOK(Resources, workBook, workbookManager.CommentCells)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
@@ -345,7 +345,7 @@ Friend Class AU4x6712
             result = My.Component.PreTest.IsValidCell(Resources, workBook.Sheets(1), New String() {"D5:D6"})
             ' Fails if the protected value cells D5:D6 have been changed, before any scoring
             ' happens.
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
@@ -354,7 +354,7 @@ Friend Class AU4x6712
             result = My.Component.PreTest.HasModifiedCells(Resources, workBook.Sheets(1), workbookManager.CellsReferenceValue, My.Component.PreTest.ValueType.NUMERIC)
             ' NUMERIC compares D5 and D6 with the values captured in InitComplete, not with
             ' constants written in this class.
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
@@ -422,7 +422,7 @@ Friend Class AU4x6712
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_A")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
             End If
 
@@ -432,7 +432,7 @@ Friend Class AU4x6712
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
             End If
 
@@ -443,7 +443,7 @@ Friend Class AU4x6712
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New ReadyState(ReadyState.EnuReadyState.Ready)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' Reached only when D8, the error check and the D4 total have all passed. Every
@@ -471,7 +471,7 @@ Friend Class AU4x6712
 
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
 
-        Return New ReadyState(ReadyState.EnuReadyState.Ready)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
     End Function
 
 
@@ -485,13 +485,13 @@ Friend Class AU4x6712
         Try
 
             result = My.Component.TestComplete.CommonTasks(Resources)
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On Cancel, the files in the working and template folders are closed before
                 ' returning. A non-Ready close result is returned in place of the Cancel.
-                If result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Cancel Then
+                If result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim resultEvent As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources),
                                                                                    Paths.TemplateFolder(Resources), Resources)
-                    If resultEvent.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                    If resultEvent.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return resultEvent
                     End If
@@ -505,7 +505,7 @@ Friend Class AU4x6712
             result = My.Component.PreTest.IsInEditMode(Resources)
             ' Excel rejects closing workbooks while a cell is being edited, so this check must
             ' come before any close call.
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return result
             End If
@@ -517,7 +517,7 @@ Friend Class AU4x6712
             result = My.Component.TestComplete.CloseOtherFiles(Resources)
             ' Returning here, or at the edit-mode check above, skips RestoreUserParameters. The
             ' user's settings are then left as the exercise set them.
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return result
             End If
@@ -532,7 +532,7 @@ Friend Class AU4x6712
                                                                            Paths.TemplateFolder(Resources), Resources)
             ' This runs after the settings are restored, so a failure here still leaves the user's
             ' parameters put back.
-            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return result
             End If

@@ -81,7 +81,7 @@ Friend Class AU4x6713
             result = My.Component.PreInit.IsValidApplication(Me.Resources)
             ' Each check returns its own non-true state at once, so later steps run only after
             ' all earlier checks pass.
-            If Not result.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.true Then
+            If Not result.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 'Fin Trace
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return result
@@ -96,14 +96,14 @@ Friend Class AU4x6713
 
             '4
             result = My.Component.PreInit.HasSolver(Me.Resources)
-            If Not result.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.true Then
+            If Not result.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 Return result
             End If
 
             '5
             Me.userParameters = My.Component.PreInit.SaveUserParameters()
 
-        Catch ex As Editions.Common.Exceptions.WindowsApplicationException
+        Catch ex As TelbeFen.Common.Exceptions.WindowsApplicationException
             ' This exception is already wrapped with its own error number, so it is rethrown
             ' unchanged. Wrapping it again would replace that number.
             Throw
@@ -111,7 +111,7 @@ Friend Class AU4x6713
         Catch ex As Exception
             ' Any other exception is wrapped with this class's PreInit number so the caller
             ' can tell the failing phase.
-            Dim fault As New Editions.Common.Exceptions.WindowsApplicationException _
+            Dim fault As New TelbeFen.Common.Exceptions.WindowsApplicationException _
                 ("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
             fault.ErrorNumber = enuExceptionNumber.AU4x6713_PreInit_Error
             Trace.TraceError("Error : " & fault.ToString())
@@ -174,13 +174,13 @@ Friend Class AU4x6713
             'Fin Init VBA (UP101)
             My.Component.Init.FinalTasks(Me.Paths(Me.Resources))
 
-        Catch ex As Editions.Common.Exceptions.WindowsApplicationException
+        Catch ex As TelbeFen.Common.Exceptions.WindowsApplicationException
             'Fin Trace
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Init")
             Throw
 
         Catch ex As Exception
-            Dim fault As New Editions.Common.Exceptions.WindowsApplicationException _
+            Dim fault As New TelbeFen.Common.Exceptions.WindowsApplicationException _
                 ("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
 
             'Erreur de l'UP
@@ -285,12 +285,12 @@ Friend Class AU4x6713
 
             Next
 
-        Catch ex As Editions.Common.Exceptions.WindowsApplicationException
+        Catch ex As TelbeFen.Common.Exceptions.WindowsApplicationException
             'Fin Trace
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
             Throw
         Catch ex As Exception
-            Dim fault As New Editions.Common.Exceptions.WindowsApplicationException _
+            Dim fault As New TelbeFen.Common.Exceptions.WindowsApplicationException _
                 ("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
 
             'Erreur de l'UP
@@ -327,7 +327,7 @@ Friend Class AU4x6713
             pioResult = My.Component.PreTest.CommonTasks(Me.Resources)
             ' The checks run in a fixed order, and the first non-true state is returned to the
             ' caller as is.
-            If Not pioResult.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.true Then
+            If Not pioResult.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 'Fin Trace
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return pioResult
@@ -338,7 +338,7 @@ Friend Class AU4x6713
 
             'Etape 3
             pioResult = My.Component.PreTest.IsInEditMode(Me.Resources)
-            If Not pioResult.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.true Then
+            If Not pioResult.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 ' Fin Trace
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return pioResult
@@ -347,7 +347,7 @@ Friend Class AU4x6713
             'Declare la variable qui sera renvoyée par GetWorkBook
             'C'est l'objet workbook 
             pioResult = My.Component.PreTest.GetWorkBook(Me.Resources, pioWorkBook, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If Not pioResult.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.true Then
+            If Not pioResult.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 ' Fin Trace
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return pioResult
@@ -355,7 +355,7 @@ Friend Class AU4x6713
 
             'Etape 5
             pioResult = My.Component.PreTest.IsWorkBookHide(Me.Resources, Resources.GetStringValue("File_DestinationName_1"))
-            If Not pioResult.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.true Then
+            If Not pioResult.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 ' Fin Trace
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return pioResult
@@ -364,7 +364,7 @@ Friend Class AU4x6713
 
             'Etape 6
             pioResult = My.Component.PreTest.IsWorkBookActive(Me.Resources, pioWorkBook)
-            If Not pioResult.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.true Then
+            If Not pioResult.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 ' Fin Trace
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return pioResult
@@ -373,7 +373,7 @@ Friend Class AU4x6713
 
             'Etape 7
             pioResult = My.Component.PreTest.IsSheetNumberOK(Me.Resources, pioWorkBook, workbookManager.SheetsCount)
-            If Not pioResult.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.true Then
+            If Not pioResult.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 ' Fin Trace
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return pioResult
@@ -382,7 +382,7 @@ Friend Class AU4x6713
 
             'Etape 8
             pioResult = My.Component.PreTest.IsSheetsNameOK(Me.Resources, pioWorkBook, workbookManager.SheetsNames)
-            If Not pioResult.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.true Then
+            If Not pioResult.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 ' Fin Trace
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return pioResult
@@ -390,7 +390,7 @@ Friend Class AU4x6713
 
             'Etape 9 
             pioResult = My.Component.PreTest.IsCommentOK(Me.Resources, pioWorkBook, workbookManager.CommentCells)
-            If Not pioResult.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.true Then
+            If Not pioResult.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 ' Fin Trace
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return pioResult
@@ -399,18 +399,18 @@ Friend Class AU4x6713
 
             'Etape 11 
             pioResult = My.Component.PreTest.HasModifiedCells(Me.Resources, pioWorkBook.Sheets(1), workbookManager.CellsReferenceFormula, My.Component.PreTest.ValueType.FORMULA)
-            If Not pioResult.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.true Then
+            If Not pioResult.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 ' Fin Trace
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return pioResult
             End If
 
-        Catch ex As Editions.Common.Exceptions.WindowsApplicationException
+        Catch ex As TelbeFen.Common.Exceptions.WindowsApplicationException
             'Fin Trace
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw
         Catch ex As Exception
-            Dim fault As New Editions.Common.Exceptions.WindowsApplicationException _
+            Dim fault As New TelbeFen.Common.Exceptions.WindowsApplicationException _
                 ("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
 
             'Erreur de l'UP
@@ -469,7 +469,7 @@ Friend Class AU4x6713
                 ' an exception.
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_A")
-                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.false)
+                Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ko)
             End If
 
             'Le traitement du cas passant 
@@ -477,12 +477,12 @@ Friend Class AU4x6713
             ' Reached only when every figure above matched.
             result.Message = Me.Resources.HtmlWellDone
 
-        Catch ex As Editions.Common.Exceptions.WindowsApplicationException
+        Catch ex As TelbeFen.Common.Exceptions.WindowsApplicationException
             'Fin Trace
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test")
             Throw
         Catch ex As Exception
-            Dim fault As New Editions.Common.Exceptions.WindowsApplicationException _
+            Dim fault As New TelbeFen.Common.Exceptions.WindowsApplicationException _
                 ("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
 
             'Erreur de l'UP
@@ -501,7 +501,7 @@ Friend Class AU4x6713
         'Fin Trace
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
 
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.true)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok)
     End Function
 
     ''' <summary>
@@ -522,15 +522,15 @@ Friend Class AU4x6713
 
             '1
             pioReadyState = My.Component.TestComplete.CommonTasks(Me.Resources)
-            If Not pioReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.true Then
+            If Not pioReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 ' Only a withErrors state triggers the extra cleanup of the working and
                 ' template folders. A failing cleanup result replaces the original state. Any
                 ' other non-true state is returned unchanged.
-                If pioReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.withErrors Then
+                If pioReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ko Then
                     Dim pioResultOtherFiles As Client.Plugin.Base.AssignedUnit.ReadyState = _
                         My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), _
                                                 Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-                    If Not pioResultOtherFiles.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.true Then
+                    If Not pioResultOtherFiles.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                         'Fin Trace
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return pioResultOtherFiles
@@ -546,7 +546,7 @@ Friend Class AU4x6713
             'Etape 2 : Check mode édition
 
             pioReadyState = My.Component.PreTest.IsInEditMode(Me.Resources)
-            If Not pioReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.true Then
+            If Not pioReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 ' Fin Trace
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return pioReadyState
@@ -571,7 +571,7 @@ Friend Class AU4x6713
             '4 :Fermer tous les fichiers ouvert qui ne respecte pas la requete
 
             pioReadyState = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If Not pioReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.true Then
+            If Not pioReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 ' Fin Trace
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return pioReadyState
@@ -583,7 +583,7 @@ Friend Class AU4x6713
 
             '6 : Fermer tous les fichiers ouverts a partir du dossier source
             pioReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-            If Not pioReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.true Then
+            If Not pioReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 ' Fin Trace
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return pioReadyState
@@ -607,12 +607,12 @@ Friend Class AU4x6713
             My.Component.ApplicationManager.CloseApplication()
 
 
-        Catch ex As Editions.Common.Exceptions.WindowsApplicationException
+        Catch ex As TelbeFen.Common.Exceptions.WindowsApplicationException
             'Fin Trace
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw
         Catch ex As Exception
-            Dim fault As New Editions.Common.Exceptions.WindowsApplicationException _
+            Dim fault As New TelbeFen.Common.Exceptions.WindowsApplicationException _
                 ("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
 
             'Erreur de l'UP

@@ -100,7 +100,7 @@ Friend Class AU4x6714
             actionReady = My.Component.PreInit.IsValidApplication(Me.Resources)
 
 
-            If actionReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If actionReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 'Trace the method 
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
@@ -365,7 +365,7 @@ Friend Class AU4x6714
 
                 actionReady = My.Component.PreTest.CommonTasks(Me.Resources)
 
-                If actionReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                If actionReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                     'Trace the method 
                     TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
@@ -378,7 +378,7 @@ Friend Class AU4x6714
 
                 actionReady = My.Component.PreTest.IsInEditMode(Me.Resources)
 
-                If actionReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                If actionReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                     'Trace the method 
                     TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
@@ -395,7 +395,7 @@ Friend Class AU4x6714
                 'Ouvre le classeur de travail
                 actionReady = My.Component.PreTest.GetWorkBook(Me.Resources, workbook, Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Paths)
 
-                If actionReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                If actionReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                     'Trace the method 
                     TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
@@ -407,7 +407,7 @@ Friend Class AU4x6714
                 'Vérifie si le fichier à créer est présent dans la liste des classeurs masqués. 
                 actionReady = My.Component.PreTest.IsWorkBookHide(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1"))
 
-                If actionReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                If actionReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                     'Trace the method 
                     TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
@@ -420,7 +420,7 @@ Friend Class AU4x6714
                 'Contrôle que le Workbook est actif 
                 actionReady = My.Component.PreTest.IsWorkBookActive(Me.Resources, workbook)
 
-                If actionReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                If actionReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                     'Trace the method 
                     TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
@@ -431,7 +431,7 @@ Friend Class AU4x6714
                 ' contrôle du nombre de sheet.
                 actionReady = My.Component.PreTest.IsSheetNumberOK(Me.Resources, workbook, Me.workbookMgr.SheetsCount)
 
-                If actionReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                If actionReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                     'Trace the method 
                     TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
@@ -442,7 +442,7 @@ Friend Class AU4x6714
                 ' controle du nom des sheet.
                 actionReady = My.Component.PreTest.IsSheetsNameOK(Me.Resources, workbook, Me.workbookMgr.SheetsNames)
 
-                If actionReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                If actionReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                     'Trace the method 
                     TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
@@ -455,7 +455,7 @@ Friend Class AU4x6714
                 actionReady = My.Component.PreTest.IsCommentOK(Me.Resources, workbook, Me.workbookMgr.CommentCells)
 
 
-                If actionReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                If actionReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                     'Trace the method 
                     TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
@@ -469,7 +469,7 @@ Friend Class AU4x6714
                 ' scenarios is reported first.
                 actionReady = Me.InitialScenariosOK(Me.Resources, DirectCast(workbook.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet))
 
-                If actionReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                If actionReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                     'Trace the method 
                     TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
@@ -481,7 +481,7 @@ Friend Class AU4x6714
                 ' Vérifie les valeur des cellules.
                 actionReady = My.Component.PreTest.IsValidCell(Me.Resources, DirectCast(workbook.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet), "D4", "D6", "D8")
 
-                If actionReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                If actionReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                     'Trace the method 
                     TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
@@ -492,7 +492,7 @@ Friend Class AU4x6714
                 ' Vérifie qu'une cellule contenant une formule n'a pa été modifier (valeur ou formule).
                 actionReady = My.Component.PreTest.HasModifiedCells(Of String, String)(Me.Resources, DirectCast(workbook.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet), Me.workbookMgr.CellsReferenceFormula, My.Component.PreTest.ValueType.FORMULA)
 
-                If actionReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                If actionReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                     'Trace the method 
                     TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
@@ -504,7 +504,7 @@ Friend Class AU4x6714
                 ' Vérifie que la cellule contenant une valeure n'a pas été modifier (valeur ou formule).
                 actionReady = My.Component.PreTest.HasModifiedCells(Of String, Double)(Me.Resources, DirectCast(workbook.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet), Me.workbookMgr.CellsReferenceValue, My.Component.PreTest.ValueType.NUMERIC)
 
-                If actionReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                If actionReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                     'Trace the method 
                     TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
@@ -589,7 +589,7 @@ Friend Class AU4x6714
                 result.Message = Me.Resources.GetStringValue("Html_Response_A")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
 
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' The scenario must hold exactly one value; otherwise Html_Response_C is returned.
@@ -598,7 +598,7 @@ Friend Class AU4x6714
                 result.Message = Me.Resources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
 
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Column and Row describe the first cell of ChangingCells. The single-value check
@@ -607,7 +607,7 @@ Friend Class AU4x6714
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' The value is compared as text against "0.035" with the separator of the initial
@@ -618,7 +618,7 @@ Friend Class AU4x6714
                 result.Message = Me.Resources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
 
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             range = sheet.Range("D8")
@@ -629,7 +629,7 @@ Friend Class AU4x6714
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_D")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' D8 is read as it currently stands; Test does not show the learner's scenario first.
@@ -641,7 +641,7 @@ Friend Class AU4x6714
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_D")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
             End If
 
@@ -679,7 +679,7 @@ Friend Class AU4x6714
 
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
 
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
 #End Region
@@ -697,7 +697,7 @@ Friend Class AU4x6714
 
             actionReady = My.Component.TestComplete.CommonTasks(Me.Resources)
 
-            If actionReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If actionReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' Only a None state closes the files in the course folders before returning. Any
                 ' other state that is not Ready returns without closing anything.
@@ -706,7 +706,7 @@ Friend Class AU4x6714
                     'Ferme tout les classeurs ouverts dans les dossier JALRALOR et Template
                     Dim closeReady As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
 
-                    If closeReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                    If closeReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                         'Trace the method 
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
@@ -727,7 +727,7 @@ Friend Class AU4x6714
             ' The edit-mode check runs before any workbook is closed.
             actionReady = My.Component.PreTest.IsInEditMode(Me.Resources)
 
-            If actionReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If actionReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 'Trace the method 
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
@@ -742,7 +742,7 @@ Friend Class AU4x6714
             'Ferme tout les classeur autres que ceux générer par la formation
             actionReady = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
 
-            If actionReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If actionReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 'Trace the method 
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
@@ -757,7 +757,7 @@ Friend Class AU4x6714
             'Ferme tout les classeur ouverts dans les dossier JALRALOR et Template
             actionReady = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
 
-            If actionReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If actionReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 'Trace the method 
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
@@ -896,7 +896,7 @@ Friend Class AU4x6714
 
         TraceHelp.FinTrace(Me.GetType.ToString, "InitialScenariosOK", "Ok")
 
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 End Class

@@ -78,7 +78,7 @@ Friend Class AU4x6807
             ' SaveUserParameters, so userParameters stays Nothing for RestoreUserParameters in
             ' TestComplete.
             iReadyState = My.Component.PreInit.IsValidApplication(Me.Resources)
-            If iReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If iReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Trace
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return iReadyState
@@ -129,7 +129,7 @@ Friend Class AU4x6807
             'Déclaration et initialisation de la structure des répertoires utilisée par la fonction File.Copy
             sourceDestinationFolder = New Client.Plugin.Base.Component.FolderInfos
             sourceDestinationFolder.SourceFolder = Me.Paths.SourceFilePath
-            sourceDestinationFolder.DestinationFolder = Me.Paths.TempFilePath(Me.Resources)
+            sourceDestinationFolder.DestinationFolder = Me.Paths.WorkingFolder(Me.Resources)
 
             'Ajout d'un premier fichier à la liste
             sourceDestinationFileList = New Client.Plugin.Base.Component.FileInfos(Me.Resources.GetStringValue("File_SourceName_1"), Me.Resources.GetStringValue("File_DestinationName_1"))
@@ -160,7 +160,7 @@ Friend Class AU4x6807
                 My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Microsoft.Office.Interop.Excel.XlWindowState.xlMaximized
             End If
 
-            My.Component.Init.FinalTasks(Me.Paths.TempFilePath(Me.Resources))
+            My.Component.Init.FinalTasks(Me.Paths.WorkingFolder(Me.Resources))
 
         Catch veExeption As WindowsApplicationException
             'Trace
@@ -273,7 +273,7 @@ Friend Class AU4x6807
         Try
             'Vérification des paramètres communs
             iReadyState = My.Component.PreTest.CommonTasks(Me.Resources)
-            If iReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If iReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Trace
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return iReadyState
@@ -285,7 +285,7 @@ Friend Class AU4x6807
             '#Brève 2
             'Is the App In Edit Mode
             iReadyState = My.Component.PreTest.IsInEditMode(Me.Resources)
-            If iReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If iReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Trace
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return iReadyState
@@ -294,7 +294,7 @@ Friend Class AU4x6807
             '#Brève 3
             'Get the Workbook Reference
             iReadyState = My.Component.PreTest.GetWorkBook(Me.Resources, classeur, Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Me.Paths)
-            If iReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If iReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Trace
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return iReadyState
@@ -303,7 +303,7 @@ Friend Class AU4x6807
             '#Brève 4
             'Is the Working File Hide
             iReadyState = My.Component.PreTest.IsWorkBookHide(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1"))
-            If iReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If iReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Trace
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return iReadyState
@@ -312,7 +312,7 @@ Friend Class AU4x6807
             '#Brève 5
             'Is the working File is active
             iReadyState = My.Component.PreTest.IsWorkBookActive(Me.Resources, classeur)
-            If iReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If iReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Trace
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return iReadyState
@@ -323,7 +323,7 @@ Friend Class AU4x6807
             iReadyState = My.Component.PreTest.IsSheetNumberOK(Me.Resources, classeur, Me.workbookManager.SheetsCount)
             ' The baseline is the sheet count recorded in InitComplete, so adding or deleting
             ' a sheet stops the grading here.
-            If iReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If iReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Trace
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return iReadyState
@@ -334,7 +334,7 @@ Friend Class AU4x6807
             iReadyState = My.Component.PreTest.IsSheetsNameOK(Me.Resources, classeur, Me.workbookManager.SheetsNames)
             ' The baseline is the list of names recorded in InitComplete, so renaming a sheet
             ' stops the grading here.
-            If iReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If iReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Trace
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return iReadyState
@@ -345,14 +345,14 @@ Friend Class AU4x6807
             iReadyState = My.Component.PreTest.IsSheetActive(Me.Resources, classeur.Sheets.Item(2))
             ' Sheet 2 has to be the active sheet. GetQueryCount reads the query tables of the
             ' active sheet, not of a sheet chosen by index.
-            If iReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If iReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Trace
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return iReadyState
             End If
             '#Breve 9 
             iReadyState = My.Component.PreTest.IsCommentOK(Me.Resources, classeur, Me.workbookManager.CommentCells)
-            If iReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If iReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Trace
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return iReadyState
@@ -425,7 +425,7 @@ Friend Class AU4x6807
                 result.Message = Me.Resources.GetStringValue("Html_Response_A")
                 'Trace
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             '#Test Range A3
@@ -437,7 +437,7 @@ Friend Class AU4x6807
                 result.Message = sResponse
                 'Trace
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", sResponse)
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             '#Test Data
@@ -452,14 +452,14 @@ Friend Class AU4x6807
                 result.Message = Me.Resources.GetStringValue("Html_Response_D")
                 'Trace
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             ElseIf iCountQuery > 1 Then
                 ' Only one query table that refers to the text file is accepted.
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_B")
                 'Trace
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             'Récupérer la ContinuitySO du dest02.txt
             For i As Integer = 1 To feuille.QueryTables.Count
@@ -480,7 +480,7 @@ Friend Class AU4x6807
                 result.Message = Me.Resources.GetStringValue("Html_Response_C")
                 'Trace
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             '#Test nom de cellule
@@ -502,7 +502,7 @@ Friend Class AU4x6807
                 result.Message = Me.Resources.GetStringValue("Html_Response_E")
                 'Trace
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_E")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' This is reached only when every check above passed.
@@ -533,7 +533,7 @@ Friend Class AU4x6807
         'Trace
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
 
-        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     ''' <summary>
@@ -550,13 +550,13 @@ Friend Class AU4x6807
         Try
             '#Brève 1
             Dim readyState As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Me.Resources)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' When the common tasks report Busy, the files in the temp and template
                 ' folders are closed anyway. A failure there is returned, and otherwise the
                 ' original Busy state is returned.
-                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Busy Then
-                    Dim closeAllResult As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.TempFilePath(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-                    If closeAllResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                    Dim closeAllResult As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+                    If closeAllResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         'Trace
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return closeAllResult
@@ -572,7 +572,7 @@ Friend Class AU4x6807
             readyState = My.Component.PreTest.IsInEditMode(Me.Resources)
             ' Files cannot be closed while Excel is in edit mode, so the method stops here
             ' before anything is closed.
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Trace
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return readyState
@@ -585,7 +585,7 @@ Friend Class AU4x6807
             '#Brève 4
             'Close All others files
             readyState = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Trace
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return readyState
@@ -598,9 +598,9 @@ Friend Class AU4x6807
 
             '#Brève 6
             'CloseAll all preview window fils by another treatment
-            readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.TempFilePath(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+            readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
             ' The user parameters were restored just above from the copy saved in PreInit.
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Trace
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return readyState

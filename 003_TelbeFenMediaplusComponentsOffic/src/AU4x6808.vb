@@ -84,7 +84,7 @@ Friend Class AU4x6808
             ' Verification that all necessary variables are available 
             preInitReadyState = My.Component.PreInit.IsValidApplication(Resources)
             ' Only a state that is not Ready from the validity check is returned early here.
-            If preInitReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If preInitReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return preInitReadyState
             End If
@@ -368,7 +368,7 @@ Friend Class AU4x6808
             preTestReadyState = My.Component.PreTest.CommonTasks(Resources)
             ' Checks run in this order, and the first state that is not Ready is returned
             ' unchanged.
-            If preTestReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If preTestReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return preTestReadyState
             End If
@@ -378,49 +378,49 @@ Friend Class AU4x6808
 
             ' If we are not in edit mode, we stop our process
             preTestReadyState = My.Component.PreTest.IsInEditMode(Resources)
-            If preTestReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If preTestReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return preTestReadyState
             End If
 
             ' Open the File in Excel application, Used for Folder Template Security
             preTestReadyState = My.Component.PreTest.GetWorkBook(Resources, workbook, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If preTestReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If preTestReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return preTestReadyState
             End If
 
             ' Check if the workbook is hidden
             preTestReadyState = My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
-            If preTestReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If preTestReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return preTestReadyState
             End If
 
             ' Check if workbook is active
             preTestReadyState = My.Component.PreTest.IsWorkBookActive(Resources, workbook)
-            If preTestReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If preTestReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return preTestReadyState
             End If
 
             ' Check the number of sheets
             preTestReadyState = My.Component.PreTest.IsSheetNumberOK(Resources, workbook, workbookManager.SheetsCount)
-            If preTestReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If preTestReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return preTestReadyState
             End If
 
             ' Check if sheet names are OK
             preTestReadyState = My.Component.PreTest.IsSheetsNameOK(Resources, workbook, workbookManager.SheetsNames)
-            If preTestReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If preTestReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return preTestReadyState
             End If
 
             ' Check if comments in cells are present
             preTestReadyState = My.Component.PreTest.IsCommentOK(Resources, workbook, workbookManager.CommentCells)
-            If preTestReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If preTestReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return preTestReadyState
             End If
@@ -428,7 +428,7 @@ Friend Class AU4x6808
             ' The text connection is checked last. Each failure in it returns
             ' ShowDialogAndStartAgain with the same warning rather than raising an error.
             preTestReadyState = IsConnectionTxtOK(Resources, workbook)
-            If preTestReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If preTestReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return preTestReadyState
             End If
@@ -500,7 +500,7 @@ Friend Class AU4x6808
                     result.Message = Resources.GetStringValue("Html_Response_A")
 
                     Tools.TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_A")
-                    Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+                    Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
                 i += 1
             Next cell
@@ -534,7 +534,7 @@ Friend Class AU4x6808
             Me.valueCell = Nothing
         End Try
         Tools.TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Ok")
-        Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -554,10 +554,10 @@ Friend Class AU4x6808
             ' template folders closed. If that fails, its own state is returned, otherwise the
             ' original Failed state. Other states that are not Ready return without closing
             ' anything.
-            If preTestCompleteReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
-                If preTestCompleteReadyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Failed Then
+            If preTestCompleteReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If preTestCompleteReadyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
                     Dim preTestComplateCloseUnsavedFileReadyState As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If preTestComplateCloseUnsavedFileReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+                    If preTestComplateCloseUnsavedFileReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                         Return preTestComplateCloseUnsavedFileReadyState
                     End If
@@ -568,7 +568,7 @@ Friend Class AU4x6808
 
             ' If we are not in edit mode, we stop our process
             preTestCompleteReadyState = My.Component.PreTest.IsInEditMode(Resources)
-            If preTestCompleteReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If preTestCompleteReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return preTestCompleteReadyState
             End If
@@ -581,7 +581,7 @@ Friend Class AU4x6808
 
             ' Test if all file are closed
             preTestCompleteReadyState = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If preTestCompleteReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If preTestCompleteReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return preTestCompleteReadyState
             End If
@@ -591,7 +591,7 @@ Friend Class AU4x6808
 
             ' Test if all files are closed in the working and template folders
             preTestCompleteReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-            If preTestCompleteReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ready Then
+            If preTestCompleteReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return preTestCompleteReadyState
             End If
@@ -746,7 +746,7 @@ Friend Class AU4x6808
         End Try
 
         Tools.TraceHelp.FinTrace(Me.GetType().ToString, "IsConnectionTxtOK", "Ok")
-        Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ready)
+        Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     ''' <summary>

@@ -64,7 +64,7 @@ Friend Class AU4x6811
             readyStateObj = My.Component.PreInit.IsValidApplication(Me.Resources)
             ' When the running application is not the expected one, this returns before user
             ' parameters are saved. userParametersObj then stays Nothing.
-            If Not readyStateObj.ReadyState = ReadyState.EnuReadyState.True Then
+            If Not readyStateObj.ReadyState = ReadyState.EnuReadyState.Ok Then
                 'Traces
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return readyStateObj
@@ -128,7 +128,7 @@ Friend Class AU4x6811
             ' so the source file is never modified by the exercise.
             Dim folderInfosObj = New Utility.FolderInfos()
             folderInfosObj.SourceFolder = Me.Paths.SourceFilePath
-            folderInfosObj.DestinationFolder = Me.Paths.WorkingPath(Me.Resources)
+            folderInfosObj.DestinationFolder = Me.Paths.WorkingFolder(Me.Resources)
             ' The destination name must match the File_DestinationName_1 value that PreTest
             ' later uses to find the workbook.
             Dim fileInfosObj As Utility.FileInfos = New Utility.FileInfos(Me.Resources.GetStringValue("File_SourceName_1"), Me.Resources.GetStringValue("File_DestinationName_1"))
@@ -145,7 +145,7 @@ Friend Class AU4x6811
             End If
 
             ' This runs only after the workbook opened and activated without error.
-            My.Component.Init.FinalTasks(Me.Paths.WorkingPath(Me.Resources))
+            My.Component.Init.FinalTasks(Me.Paths.WorkingFolder(Me.Resources))
 
         Catch ex As WindowsApplicationException
 
@@ -277,7 +277,7 @@ Friend Class AU4x6811
             '1. Basic pre-Test tasks 
             '-------------------------
             readyStateObj = My.Component.PreTest.CommonTasks(Me.Resources)
-            If Not readyStateObj.ReadyState = ReadyState.EnuReadyState.True Then
+            If Not readyStateObj.ReadyState = ReadyState.EnuReadyState.Ok Then
                 'Traces
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyStateObj
@@ -289,7 +289,7 @@ Friend Class AU4x6811
 
             'Check if the edit mode of the active file
             readyStateObj = My.Component.PreTest.IsInEditMode(Me.Resources)
-            If Not readyStateObj.ReadyState = ReadyState.EnuReadyState.True Then
+            If Not readyStateObj.ReadyState = ReadyState.EnuReadyState.Ok Then
                 'Traces
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyStateObj
@@ -298,7 +298,7 @@ Friend Class AU4x6811
             '3. Check the activeworkbook 
             '---------------------------------
             readyStateObj = My.Component.PreTest.GetWorkBook(Me.Resources, workBookObj, Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Me.Paths)
-            If Not readyStateObj.ReadyState = ReadyState.EnuReadyState.True Then
+            If Not readyStateObj.ReadyState = ReadyState.EnuReadyState.Ok Then
                 'Traces
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyStateObj
@@ -307,7 +307,7 @@ Friend Class AU4x6811
             '4. Check WorkBook is Hide(False = Visible)     
             '----------------------------------------------------
             readyStateObj = My.Component.PreTest.IsWorkBookHide(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1"))
-            If Not readyStateObj.ReadyState = ReadyState.EnuReadyState.True Then
+            If Not readyStateObj.ReadyState = ReadyState.EnuReadyState.Ok Then
                 'Traces
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyStateObj
@@ -316,7 +316,7 @@ Friend Class AU4x6811
             '5. Check WorkBook is Active     
             '----------------------------------------------------
             readyStateObj = My.Component.PreTest.IsWorkBookActive(Me.Resources, workBookObj)
-            If Not readyStateObj.ReadyState = ReadyState.EnuReadyState.True Then
+            If Not readyStateObj.ReadyState = ReadyState.EnuReadyState.Ok Then
                 'Traces
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyStateObj
@@ -325,7 +325,7 @@ Friend Class AU4x6811
             '6. Check SheetsNumber   
             '-----------------------
             readyStateObj = My.Component.PreTest.IsSheetNumberOK(Me.Resources, workBookObj, workbookManagerObj.SheetsCount)
-            If Not readyStateObj.ReadyState = ReadyState.EnuReadyState.True Then
+            If Not readyStateObj.ReadyState = ReadyState.EnuReadyState.Ok Then
                 'Traces
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyStateObj
@@ -334,7 +334,7 @@ Friend Class AU4x6811
             '7. Check Sheet Name   
             '-----------------------
             readyStateObj = My.Component.PreTest.IsSheetsNameOK(Me.Resources, workBookObj, workbookManagerObj.SheetsNames)
-            If Not readyStateObj.ReadyState = ReadyState.EnuReadyState.True Then
+            If Not readyStateObj.ReadyState = ReadyState.EnuReadyState.Ok Then
                 'Traces
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyStateObj
@@ -344,7 +344,7 @@ Friend Class AU4x6811
             '------------------------------
             'Check active sheet
             readyStateObj = My.Component.PreTest.IsSheetActive(Me.Resources, CType(workBookObj.Sheets.Item(2), InteropExcel.Worksheet))
-            If Not readyStateObj.ReadyState = ReadyState.EnuReadyState.True Then
+            If Not readyStateObj.ReadyState = ReadyState.EnuReadyState.Ok Then
                 'Traces
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyStateObj
@@ -354,7 +354,7 @@ Friend Class AU4x6811
             '-----------------------
             'Check comment cell 
             readyStateObj = My.Component.PreTest.IsCommentOK(Me.Resources, workBookObj, workbookManagerObj.CommentCells)
-            If Not readyStateObj.ReadyState = ReadyState.EnuReadyState.True Then
+            If Not readyStateObj.ReadyState = ReadyState.EnuReadyState.Ok Then
                 'Traces
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyStateObj
@@ -432,7 +432,7 @@ Friend Class AU4x6811
 
                 ' A failed exercise still returns a True ReadyState. The outcome travels only
                 ' in result.Score and result.Message.
-                Return New ReadyState(ReadyState.EnuReadyState.True)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             '2. Check locked cells
@@ -443,7 +443,7 @@ Friend Class AU4x6811
                 'Traces appel de la tâche
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
 
-                Return New ReadyState(ReadyState.EnuReadyState.True)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' Full marks only when the block is wholly unlocked and no ring segment is
@@ -481,7 +481,7 @@ Friend Class AU4x6811
         'Traces
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
 
-        Return New ReadyState(ReadyState.EnuReadyState.True)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -505,13 +505,13 @@ Friend Class AU4x6811
             '1.Do the common testcomplete tasks
             '-----------------------------------------
             readyStateObj = My.Component.TestComplete.CommonTasks(Me.Resources)
-            If Not readyStateObj.ReadyState = ReadyState.EnuReadyState.True Then
+            If Not readyStateObj.ReadyState = ReadyState.EnuReadyState.Ok Then
                 ' Only a False state leads to closing the files in the working and template
                 ' folders before returning. Any other non-True state is returned as it is.
-                If readyStateObj.ReadyState = ReadyState.EnuReadyState.False Then
+                If readyStateObj.ReadyState = ReadyState.EnuReadyState.Ko Then
                     ' Fermage de tous les fichiers contenu dans tous les dossiers de sauvegarde de la solution
-                    Dim closeReadyStateObj As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingPath(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-                    If Not closeReadyStateObj.ReadyState = ReadyState.EnuReadyState.True Then
+                    Dim closeReadyStateObj As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+                    If Not closeReadyStateObj.ReadyState = ReadyState.EnuReadyState.Ok Then
                         'Traces
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return closeReadyStateObj
@@ -525,7 +525,7 @@ Friend Class AU4x6811
             '2. Check the edit mode of the active file
             '------------------------------------------------------
             readyStateObj = My.Component.PreTest.IsInEditMode(Me.Resources)
-            If Not readyStateObj.ReadyState = ReadyState.EnuReadyState.True Then
+            If Not readyStateObj.ReadyState = ReadyState.EnuReadyState.Ok Then
                 'Traces
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return readyStateObj
@@ -538,7 +538,7 @@ Friend Class AU4x6811
             '4. Close other files (Workbooks)...
             '--------------------------------------------
             readyStateObj = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If Not readyStateObj.ReadyState = ReadyState.EnuReadyState.True Then
+            If Not readyStateObj.ReadyState = ReadyState.EnuReadyState.Ok Then
                 'Traces
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return readyStateObj
@@ -549,8 +549,8 @@ Friend Class AU4x6811
             My.Component.TestComplete.RestoreUserParameters(userParametersObj)
 
             ' Fermage de tous les fichiers contenu dans tous les dossiers de sauvegarde de la solution
-            readyStateObj = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingPath(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-            If Not readyStateObj.ReadyState = ReadyState.EnuReadyState.True Then
+            readyStateObj = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+            If Not readyStateObj.ReadyState = ReadyState.EnuReadyState.Ok Then
                 'Traces
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return readyStateObj

@@ -6,6 +6,33 @@ Namespace Global.Microsoft.Office.Interop.Excel
         xlNone = -4142
         xlComments = -4144
         xlAutomatic = -4105
+        xlColorIndexNone = -4142
+        xlHorizontal = -4128
+    End Enum
+
+    Public Enum XlFormatConditionType
+        xlCellValue = 1
+        xlExpression = 2
+    End Enum
+
+    Public Enum XlFormatConditionOperator
+        xlBetween = 1
+        xlNotBetween = 2
+        xlEqual = 3
+        xlNotEqual = 4
+        xlGreater = 5
+        xlLess = 6
+        xlGreaterEqual = 7
+        xlLessEqual = 8
+    End Enum
+
+    Public Enum XlDataLabelsType
+        xlDataLabelsShowNone = -4142
+        xlDataLabelsShowValue = 2
+        xlDataLabelsShowPercent = 3
+        xlDataLabelsShowLabel = 4
+        xlDataLabelsShowLabelAndPercent = 5
+        xlDataLabelsShowBubbleSizes = 6
     End Enum
 
     Public Enum XlAutoFilterOperator

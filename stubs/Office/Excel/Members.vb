@@ -99,22 +99,8 @@ Namespace Global.Microsoft.Office.Interop.Excel
                 pioState.SetValue("PivotLayout", value, a1, a2)
             End Set
         End Property
-        Public Property Shapes(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("Shapes", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("Shapes", value, a1, a2)
-            End Set
-        End Property
-        Public Property chartArea(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("chartArea", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("chartArea", value, a1, a2)
-            End Set
-        End Property
+        ''' <summary>The shapes drawn on the chart (text boxes).</summary>
+        Public ReadOnly Property Shapes As New Shapes()
     End Class
 
     Partial Public Class ChartGroup
@@ -783,9 +769,10 @@ Namespace Global.Microsoft.Office.Interop.Excel
                 pioState.SetValue("MergeArea", value, a1, a2)
             End Set
         End Property
+        ''' <summary>Rows and columns are at outline level 1 until they are grouped.</summary>
         Public Property OutlineLevel(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
             Get
-                Return pioState.GetValue("OutlineLevel", Nothing, a1, a2)
+                Return pioState.GetValue("OutlineLevel", Function() 1, a1, a2)
             End Get
             Set(ByVal value As Object)
                 pioState.SetValue("OutlineLevel", value, a1, a2)
@@ -983,14 +970,7 @@ Namespace Global.Microsoft.Office.Interop.Excel
                 pioState.SetValue("TextEffect", value, a1, a2)
             End Set
         End Property
-        Public Property TextFrame2(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("TextFrame2", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("TextFrame2", value, a1, a2)
-            End Set
-        End Property
+        Public ReadOnly Property TextFrame2 As New Microsoft.Office.Core.TextFrame2()
         Public Property ThreeD(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
             Get
                 Return pioState.GetValue("ThreeD", Nothing, a1, a2)

@@ -38,6 +38,7 @@ Namespace Global.Microsoft.Office.Interop.Excel
     End Class
 
     Public Class FormatConditions
+        Inherits Collection(Of FormatCondition)
     End Class
 
     Public Class Scenarios
@@ -254,6 +255,7 @@ Namespace Global.Microsoft.Office.Interop.Excel
 
     ''' <summary>A chart: its type, title, legend, series and axes.</summary>
     Public Class Chart
+        Inherits _Chart
         Public Property ChartType As XlChartType = XlChartType.xlColumnClustered
         Public Property HasTitle As Boolean
         Public Property HasLegend As Boolean = True
@@ -261,19 +263,11 @@ Namespace Global.Microsoft.Office.Interop.Excel
         Public ReadOnly Property ChartTitle As New ChartTitle()
         Public ReadOnly Property Legend As New Legend()
         Private ReadOnly pioSeries As New SeriesCollection()
-        Private ReadOnly pioAxes As New Dictionary(Of String, Axis)
 
         ''' <summary>The chart's series, or one of them.</summary>
         Public Function SeriesCollection(Optional ByVal Index As Object = Nothing) As Object
             If Index Is Nothing OrElse TypeOf Index Is System.Reflection.Missing Then Return pioSeries
             Return pioSeries(Index)
-        End Function
-
-        ''' <summary>An axis of the chart (category or value, primary or secondary).</summary>
-        Public Function Axes(Optional ByVal Type As Object = Nothing, Optional ByVal AxisGroup As Object = Nothing) As Object
-            Dim key As String = CInt(If(Type, XlAxisType.xlValue)) & "|" & CInt(If(AxisGroup, XlAxisGroup.xlPrimary))
-            If Not pioAxes.ContainsKey(key) Then pioAxes(key) = New Axis()
-            Return pioAxes(key)
         End Function
 
         Friend Function ToXml() As XElement
@@ -294,6 +288,23 @@ Namespace Global.Microsoft.Office.Interop.Excel
                 pioSeries(pioSeries.Count).Formula = s.Attribute("Formula").Value
             Next
         End Sub
+    End Class
+
+    ''' <summary>The chart's members (the interop's _Chart interface): its area and its axes.</summary>
+    Public Class _Chart
+        Private ReadOnly pioAxes As New Dictionary(Of String, Axis)
+        Public ReadOnly Property ChartArea As New ChartArea()
+
+        ''' <summary>An axis of the chart (category or value, primary or secondary).</summary>
+        Public Function Axes(Optional ByVal Type As Object = Nothing, Optional ByVal AxisGroup As Object = Nothing) As Object
+            Dim key As String = CInt(If(Type, XlAxisType.xlValue)) & "|" & CInt(If(AxisGroup, XlAxisGroup.xlPrimary))
+            If Not pioAxes.ContainsKey(key) Then pioAxes(key) = New Axis()
+            Return pioAxes(key)
+        End Function
+    End Class
+
+    Public Class ChartArea
+        Public ReadOnly Property Font As New Font()
     End Class
 
     Public Class ChartTitle

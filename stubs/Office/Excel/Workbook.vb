@@ -342,7 +342,7 @@ Namespace Global.Microsoft.Office.Interop.Excel
             pioParent = parent
         End Sub
 
-        Public Function Add(Optional ByVal Name As Object = Nothing, Optional ByVal RefersTo As Object = Nothing, Optional ByVal Visible As Object = Nothing, Optional ByVal MacroType As Object = Nothing, Optional ByVal ShortcutKey As Object = Nothing, Optional ByVal Category As Object = Nothing, Optional ByVal NameLocal As Object = Nothing, Optional ByVal RefersToLocal As Object = Nothing) As Name
+        Public Function Add(Optional ByVal Name As Object = Nothing, Optional ByVal RefersTo As Object = Nothing, Optional ByVal Visible As Object = Nothing, Optional ByVal MacroType As Object = Nothing, Optional ByVal ShortcutKey As Object = Nothing, Optional ByVal Category As Object = Nothing, Optional ByVal NameLocal As Object = Nothing, Optional ByVal RefersToLocal As Object = Nothing, Optional ByVal CategoryLocal As Object = Nothing, Optional ByVal RefersToR1C1 As Object = Nothing, Optional ByVal RefersToR1C1Local As Object = Nothing) As Name
             If RefersTo Is Nothing Then RefersTo = RefersToLocal
             Dim reference As String = If(TypeOf RefersTo Is Range, CType(RefersTo, Range).Reference(), CStr(RefersTo))
             Dim item As New Name With {.Name = CStr(Name), .RefersTo = reference, .Parent = Me}
@@ -354,6 +354,14 @@ Namespace Global.Microsoft.Office.Interop.Excel
         Friend Sub Remove(ByVal item As Name)
             Items.Remove(item)
         End Sub
+
+        ''' <summary>A name by its number or its name (Index), or by its local name (IndexLocal).</summary>
+        Default Public Overloads ReadOnly Property Item(ByVal Index As Object, ByVal IndexLocal As Object, Optional ByVal RefersTo As Object = Nothing) As Name
+            Get
+                If Index Is Nothing OrElse TypeOf Index Is System.Reflection.Missing Then Return MyBase.Item(IndexLocal)
+                Return MyBase.Item(Index)
+            End Get
+        End Property
     End Class
 
     Public Class Window

@@ -162,7 +162,7 @@ Namespace My.Component
         ''' Vérifie l'existence de l'application Excel  (verison 2013)
         ''' </summary> 
         ''' <remarks></remarks>
-        Friend Shared Function IsValidApplication(ByVal resources As ResourceManager) As ReadyState
+        Friend Shared Function IsValidApplication(ByVal resources As Client.Plugin.Base.V1.ResourceManager) As ReadyState
             Dim messageBox As New MessageBoxContent
             TraceHelp.DebutTrace("PreInit", "IsValidApplication")
             Dim regkey As RegistryKey = Nothing
@@ -170,7 +170,7 @@ Namespace My.Component
                 ' The check is made in two stages. First the COM ProgID for Excel 15 must be
                 ' registered. Then the per-user Excel 15.0 registry key must exist. Each failure
                 ' shows a different message and ends with ShowDialogAndImmediateExit.
-                If Type.GetTypeFromProgID("Excel.Application.15") Is Nothing Then
+                If ComRegistry.ClassRegistry.GetTypeFromProgID("Excel.Application.15") Is Nothing Then
                     With messageBox
                         .Message = resources.GetStringValue("General_Message_E")
                         .Title = resources.GetStringValue("MessageBox_Title_Warning")
@@ -218,7 +218,7 @@ Namespace My.Component
         ''' ) 
         ''' </summary> 
         ''' <remarks></remarks>
-        Friend Shared Function IsApplicationStarted(ByVal resources As ResourceManager) As ReadyState
+        Friend Shared Function IsApplicationStarted(ByVal resources As Client.Plugin.Base.V1.ResourceManager) As ReadyState
             Dim messageBox As New MessageBoxContent
             Dim dlgbox As New DialogBox
             TraceHelp.DebutTrace("PreInit", "IsApplicationStarted")
@@ -296,7 +296,7 @@ Namespace My.Component
                             addSolver.Installed = True
                         Catch ex As System.Runtime.InteropServices.COMException
                             TraceHelp.FinTrace("PreInit", "HasSolver", "ShowDialogAndGoToNextAU")
-                            Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndgoToNextAU, messageBox)
+                            Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndGoToNextAU, messageBox)
                         End Try
                     End If
                 End If

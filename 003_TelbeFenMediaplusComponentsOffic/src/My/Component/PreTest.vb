@@ -55,7 +55,7 @@ Friend NotInheritable Class PreTest
             End Select
 
             TraceHelp.FinTrace("PreTest", "CommonTasks", "Ok")
-            Return New ReadyState(ReadyState.EnuReadyState.OK)
+            Return New ReadyState(ReadyState.EnuReadyState.Ok)
         Catch exp As WindowsApplicationException
             ' An exception that is already a WindowsApplicationException keeps its own error
             ' number and is rethrown unchanged instead of being wrapped again.
@@ -116,7 +116,7 @@ Friend NotInheritable Class PreTest
             appli = Nothing
 
             TraceHelp.FinTrace("PreTest", "GetWorkBook", "Ok")
-            Return New ReadyState(ReadyState.EnuReadyState.OK)
+            Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
         Catch exp As WindowsApplicationException
             TraceHelp.FinTrace("PreTest", "GetWorkBook")
@@ -157,7 +157,7 @@ Friend NotInheritable Class PreTest
             End If
 
             TraceHelp.FinTrace("PreTest", "IsWorkBookActive", "OK")
-            Return New ReadyState(ReadyState.EnuReadyState.OK)
+            Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
         Catch exp As WindowsApplicationException
             TraceHelp.FinTrace("PreTest", "IsWorkBookActive")
@@ -195,7 +195,7 @@ Friend NotInheritable Class PreTest
                 Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndStartAgain, messBoxContent)
             End If
             TraceHelp.FinTrace("PreTest", "IsWorkBookHide", "Ok")
-            Return New ReadyState(ReadyState.EnuReadyState.OK)
+            Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
         Catch exp As WindowsApplicationException
             TraceHelp.FinTrace("PreTest", "IsWorkBookHide")
@@ -232,7 +232,7 @@ Friend NotInheritable Class PreTest
             End If
 
             TraceHelp.FinTrace("PreTest", "IsSheetNumberOK", "Ok")
-            Return New ReadyState(ReadyState.EnuReadyState.OK)
+            Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
         Catch exp As WindowsApplicationException
             TraceHelp.FinTrace("PreTest", "IsSheetNumberOK")
@@ -287,7 +287,7 @@ Friend NotInheritable Class PreTest
             Next
 
             TraceHelp.FinTrace("PreTest", "IsSheetsNameOK", "Ok")
-            Return New ReadyState(ReadyState.EnuReadyState.OK)
+            Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
         Catch exp As WindowsApplicationException
             TraceHelp.FinTrace("PreTest", "IsSheetsNameOK")
@@ -334,7 +334,7 @@ Friend NotInheritable Class PreTest
             Next
 
             TraceHelp.FinTrace("PreTest", "IsCommentOK", "Ok")
-            Return New ReadyState(ReadyState.EnuReadyState.OK)
+            Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
         Catch exp As WindowsApplicationException
             TraceHelp.FinTrace("PreTest", "IsCommentOK")
@@ -371,7 +371,7 @@ Friend NotInheritable Class PreTest
             End If
 
             TraceHelp.FinTrace("PreTest", "IsCommentOK", "Ok")
-            Return New ReadyState(ReadyState.EnuReadyState.OK)
+            Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
         Catch exp As WindowsApplicationException
             TraceHelp.FinTrace("PreTest", "IsCommentOK")
@@ -423,7 +423,7 @@ Friend NotInheritable Class PreTest
                 End If
             End If
             TraceHelp.FinTrace("PreTest", "IsInEditMode", "Ok")
-            Return New ReadyState(ReadyState.EnuReadyState.OK)
+            Return New ReadyState(ReadyState.EnuReadyState.Ok)
         Catch exp As WindowsApplicationException
             TraceHelp.FinTrace("PreTest", "IsInEditMode")
             Throw
@@ -463,7 +463,7 @@ Friend NotInheritable Class PreTest
                 Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndStartAgain, messBoxContent)
             End If
             TraceHelp.FinTrace("PreTest", "isThemeOK", "Ok")
-            Return New ReadyState(ReadyState.EnuReadyState.OK)
+            Return New ReadyState(ReadyState.EnuReadyState.Ok)
         Catch exp As WindowsApplicationException
             TraceHelp.FinTrace("PreTest", "isThemeOK")
             Throw
@@ -501,7 +501,7 @@ Friend NotInheritable Class PreTest
                 Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndStartAgain, messBoxContent)
             End If
             TraceHelp.FinTrace("PreTest", "IsCaptionWindowCorrect", "Ok")
-            Return New ReadyState(ReadyState.EnuReadyState.OK)
+            Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
         Catch exp As WindowsApplicationException
             TraceHelp.FinTrace("PreTest", "IsCaptionWindowCorrect")
@@ -555,7 +555,7 @@ Friend NotInheritable Class PreTest
             End If
 
             TraceHelp.FinTrace("PreTest", "IsChartOK", "Ok")
-            Return New ReadyState(ReadyState.EnuReadyState.OK)
+            Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
         Catch exp As WindowsApplicationException
             TraceHelp.FinTrace("PreTest", "IsChartOK")
@@ -626,7 +626,7 @@ Friend NotInheritable Class PreTest
                 Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndStartAgain, MessBox)
             End If
             TraceHelp.FinTrace("PreTest", "All4SeriesOK", "Ok")
-            Return New ReadyState(ReadyState.EnuReadyState.OK)
+            Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
         Catch exp As WindowsApplicationException
             TraceHelp.FinTrace("PreTest", "All4SeriesOK")
@@ -715,7 +715,7 @@ Friend NotInheritable Class PreTest
             End If
 
             TraceHelp.FinTrace("PreTest", "All5SeriesOK", "Ok")
-            Return New ReadyState(ReadyState.EnuReadyState.OK)
+            Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
         Catch exp As WindowsApplicationException
             TraceHelp.FinTrace("PreTest", "All5SeriesOK")
@@ -775,7 +775,7 @@ Friend NotInheritable Class PreTest
                 End If
             Next
             TraceHelp.FinTrace("PreTest", "IsShapeOK", "Ok")
-            Return New ReadyState(ReadyState.EnuReadyState.OK)
+            Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
         Catch exp As WindowsApplicationException
             TraceHelp.FinTrace("PreTest", "IsShapeOK")
@@ -814,7 +814,7 @@ Friend NotInheritable Class PreTest
                 Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndStartAgain, messBoxContent)
             End If
             TraceHelp.FinTrace("PreTest", "IsListObjectsNumberOk", "Ok")
-            Return New ReadyState(ReadyState.EnuReadyState.OK)
+            Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
         Catch exp As WindowsApplicationException
             TraceHelp.FinTrace("PreTest", "IsListObjectsNumberOk")
@@ -860,7 +860,7 @@ Friend NotInheritable Class PreTest
             End If
 
             TraceHelp.FinTrace("PreTest", "CountFilterOk", "Ok")
-            Return New ReadyState(ReadyState.EnuReadyState.OK)
+            Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
         Catch exp As WindowsApplicationException
             TraceHelp.FinTrace("PreTest", "CountFilterOk")
@@ -899,7 +899,7 @@ Friend NotInheritable Class PreTest
                 Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction, messBoxContent)
             End If
             TraceHelp.FinTrace("PreTest", "IsSheetActive", "Ok")
-            Return New ReadyState(ReadyState.EnuReadyState.OK)
+            Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
         Catch exp As WindowsApplicationException
             TraceHelp.FinTrace("PreTest", "IsSheetActive")
@@ -937,7 +937,7 @@ Friend NotInheritable Class PreTest
                 Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndStartAgain, messBoxContent)
             End If
             TraceHelp.FinTrace("PreTest", "IsPivotTableNumberOK", "Ok")
-            Return New ReadyState(ReadyState.EnuReadyState.OK)
+            Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
         Catch exp As WindowsApplicationException
             TraceHelp.FinTrace("PreTest", "IsPivotTableNumberOK")
@@ -975,7 +975,7 @@ Friend NotInheritable Class PreTest
                 Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndStartAgain, messBoxContent)
             End If
             TraceHelp.FinTrace("PreTest", "IsShared", "Ok")
-            Return New ReadyState(ReadyState.EnuReadyState.OK)
+            Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
         Catch exp As WindowsApplicationException
             TraceHelp.FinTrace("PreTest", "IsShared")
@@ -993,7 +993,7 @@ Friend NotInheritable Class PreTest
     ''' <summary>
     ''' IsValidCell
     ''' </summary>
-    Friend Shared Function IsValidCell(resources As Client.Plugin.Base.V1.ResourceManager, worksheet As Worksheet, refRange As String()) As ReadyState
+    Friend Shared Function IsValidCell(resources As Client.Plugin.Base.V1.ResourceManager, worksheet As Worksheet, ParamArray refRange As String()) As ReadyState
         Dim messBoxContent = New MessageBoxContent
         Dim cell As Range = Nothing
         Dim cellErr As Range = Nothing
@@ -1023,7 +1023,7 @@ Friend NotInheritable Class PreTest
             Next
 
             TraceHelp.FinTrace("PreTest", "IsValidCell", "Ok")
-            Return New ReadyState(ReadyState.EnuReadyState.OK)
+            Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
         Catch exp As WindowsApplicationException
             TraceHelp.FinTrace("PreTest", "IsValidCell")
@@ -1045,7 +1045,7 @@ Friend NotInheritable Class PreTest
     ''' <summary>
     ''' IsEmptyCell
     ''' </summary>
-    Friend Shared Function IsEmptyCell(resources As Client.Plugin.Base.V1.ResourceManager, worksheet As Worksheet, refRange As String()) As ReadyState
+    Friend Shared Function IsEmptyCell(resources As Client.Plugin.Base.V1.ResourceManager, worksheet As Worksheet, ParamArray refRange As String()) As ReadyState
         Dim messBoxContent = New MessageBoxContent
         Dim cell As Range = Nothing
         Dim cellErr As Range = Nothing
@@ -1084,7 +1084,7 @@ Friend NotInheritable Class PreTest
             Next
 
             TraceHelp.FinTrace("PreTest", "IsEmptyCell", "Ok")
-            Return New ReadyState(ReadyState.EnuReadyState.OK)
+            Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
         Catch exp As WindowsApplicationException
             TraceHelp.FinTrace("PreTest", "IsEmptyCell")
@@ -1176,7 +1176,7 @@ Friend NotInheritable Class PreTest
                 Next
             Next
             TraceHelp.FinTrace("PreTest", "HasModifiedCells", "Ok")
-            Return New ReadyState(ReadyState.EnuReadyState.OK)
+            Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
         Catch exp As WindowsApplicationException
             TraceHelp.FinTrace("PreTest", "HasModifiedCells")
@@ -1193,7 +1193,7 @@ Friend NotInheritable Class PreTest
     ''' <summary>
     ''' valueZeroInCells
     ''' </summary>
-    Friend Shared Function valueZeroInCells(resources As Client.Plugin.Base.V1.ResourceManager, worksheet As Worksheet, refRange As String()) As ReadyState
+    Friend Shared Function valueZeroInCells(resources As Client.Plugin.Base.V1.ResourceManager, worksheet As Worksheet, ParamArray refRange As String()) As ReadyState
         Dim messBoxContent As New MessageBoxContent
         Dim cell As Range = Nothing
         Dim cellErr As Range = Nothing
@@ -1219,7 +1219,7 @@ Friend NotInheritable Class PreTest
                 Next
             Next
             TraceHelp.FinTrace("PreTest", "valueZeroInCells", "Ok")
-            Return New ReadyState(ReadyState.EnuReadyState.OK)
+            Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
         Catch exp As WindowsApplicationException
             TraceHelp.FinTrace("PreTest", "valueZeroInCells")
@@ -1281,7 +1281,7 @@ Friend NotInheritable Class PreTest
                 Next
             Next
             TraceHelp.FinTrace("PreTest", "TypeCellsOk", "Ok")
-            Return New ReadyState(ReadyState.EnuReadyState.OK)
+            Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
         Catch exp As WindowsApplicationException
             TraceHelp.FinTrace("PreTest", "TypeCellsOk")
@@ -1299,7 +1299,7 @@ Friend NotInheritable Class PreTest
     ''' <summary>
     ''' HasMergedCell
     ''' </summary>
-    Friend Shared Function HasMergedCell(resources As Client.Plugin.Base.V1.ResourceManager, worksheet As Worksheet, refRange As String()) As ReadyState
+    Friend Shared Function HasMergedCell(resources As Client.Plugin.Base.V1.ResourceManager, worksheet As Worksheet, ParamArray refRange As String()) As ReadyState
         Dim messBoxContent As New MessageBoxContent
         Dim cell As Range = Nothing
         Dim cellErr As Range = Nothing
@@ -1325,7 +1325,7 @@ Friend NotInheritable Class PreTest
                 Next
             Next
             TraceHelp.FinTrace("PreTest", "HasMergedCell", "Ok")
-            Return New ReadyState(ReadyState.EnuReadyState.OK)
+            Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
         Catch exp As WindowsApplicationException
             TraceHelp.FinTrace("PreTest", "HasMergedCell")

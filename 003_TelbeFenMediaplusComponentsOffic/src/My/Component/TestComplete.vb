@@ -32,6 +32,14 @@ Friend NotInheritable Class TestComplete
 
     End Enum
 
+    ''' <summary>
+    ''' Nombre de fichiers de travail à fermer (CloseWorkingFile) : Disregard ferme le seul
+    ''' fichier de l'exercice, sans tenir compte des autres classeurs ouverts.
+    ''' </summary>
+    Friend Enum Action As Integer
+        Disregard = 1
+    End Enum
+
 #End Region
 
 #Region " Functions "
@@ -56,7 +64,7 @@ Friend NotInheritable Class TestComplete
                 ' The default file path is put back first, before the registry is touched.
                 ApplicationManager.Application.DefaultFilePath = userParameters.InitialDefaultFilePath
                 'Register ScreenTipScheme Key
-                If userParameters.DisplayToolTips Is Nothing = False Then
+                If ApplicationManager.currentUserRegkey.DisplayToolTips Is Nothing = False Then
                     'Open The Registry Key
                     regKey = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\15.0\Common\Toolbars", True)
                     'Write ScreenTipScheme Key
@@ -104,7 +112,7 @@ Friend NotInheritable Class TestComplete
     ''' Closes each workbook whose name matches one of the numbered destination-name resources. By
     ''' default it saves first.
     ''' </summary>
-    Friend Shared Sub CloseWorkingFile(ByVal resources As ResourceManager, ByVal countFile As Integer, Optional ByVal saveDoc As Boolean = True)
+    Friend Shared Sub CloseWorkingFile(ByVal resources As Client.Plugin.Base.V1.ResourceManager, Optional ByVal countFile As Integer = 1, Optional ByVal saveDoc As Boolean = True)
 
         ' #### CODE DE LA FONCTION ####
 
@@ -152,7 +160,7 @@ Friend NotInheritable Class TestComplete
         TraceHelp.FinTrace("TestComplete", "CloseWorkingFile")
 
     End Sub
-    Friend Shared Sub CloseWorkingFile101(ByVal resources As ResourceManager, ByVal countFile As Integer)
+    Friend Shared Sub CloseWorkingFile101(ByVal resources As Client.Plugin.Base.V1.ResourceManager, ByVal countFile As Integer)
 
         ' #### CODE DE LA FONCTION ####
 
@@ -285,7 +293,7 @@ Friend NotInheritable Class TestComplete
     ''' <summary>
     ''' Checks that the user has closed every workbook. Nothing is closed here.
     ''' </summary>
-    Friend Shared Function CloseOtherFiles(ByVal resources As ResourceManager) As AssignedUnit.ReadyState
+    Friend Shared Function CloseOtherFiles(ByVal resources As Client.Plugin.Base.V1.ResourceManager) As AssignedUnit.ReadyState
 
         ' #### CODE DE LA FONCTION ####
 
@@ -341,7 +349,7 @@ Friend NotInheritable Class TestComplete
     ''' Checks that the application is alive and can be used. A busy application gives a warning,
     ''' and a hidden one is released.
     ''' </summary>
-    Friend Shared Function CommonTasks(ByVal resources As ResourceManager) As AssignedUnit.ReadyState
+    Friend Shared Function CommonTasks(ByVal resources As Client.Plugin.Base.V1.ResourceManager) As AssignedUnit.ReadyState
 
         ' #### CODE DE LA FONCTION ####
 
@@ -422,7 +430,7 @@ Friend NotInheritable Class TestComplete
     ''' Empties the working and template folders. If either one cannot be emptied, the user gets the
     ''' same warning as for open workbooks.
     ''' </summary>
-    Friend Shared Function CloseAllFilesInJalralorFolders(ByVal pathWorkingfile As String, ByVal pathTemplateFile As String, ByVal resources As ResourceManager) As AssignedUnit.ReadyState
+    Friend Shared Function CloseAllFilesInJalralorFolders(ByVal pathWorkingfile As String, ByVal pathTemplateFile As String, ByVal resources As Client.Plugin.Base.V1.ResourceManager) As AssignedUnit.ReadyState
 
         ' #### CODE DE LA FONCTION ####
 
@@ -502,7 +510,7 @@ Friend NotInheritable Class TestComplete
 
         ' #### CODE DE LA FONCTION ####
         Dim fileName As String = String.Empty
-        Dim tools As Common = New Common            'Instance of tools class
+        Dim tools As Tools.Common = New Tools.Common            'Instance of tools class
         Dim index As Integer = -1               'Fin du nom
 
         TraceHelp.DebutTrace("TestComplete", "CloseAllFilesWithName")

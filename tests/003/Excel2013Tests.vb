@@ -1,0 +1,55 @@
+' Part 003 (Excel 2013) through the example host's start: the component Manager created and driven
+' as the host drives it, the learner's work done on the stand-in Excel.
+Imports Xl = Microsoft.Office.Interop.Excel
+
+Public Class Excel2013Tests
+
+    Private Shared Function StartSubtractUnit(run As Excel2013Run, ParamArray nextUnits As String()) As Xl._Application
+        run.WritePracticeFile()
+        run.SetSubtractStrings()
+        run.StartUnits({"4x6110"}.Concat(nextUnits).ToArray())
+        Return Excel2013Run.Excel
+    End Function
+
+    <Fact>
+    Public Sub InteractiveUnit_GivesFullScoreOnlyForTheLearnersFormula()
+        Using run As New Excel2013Run()
+            Dim excel As Xl._Application = StartSubtractUnit(run)
+            Assert.Equal("15.0", excel.Version)
+            run.Manager.TestCurrentAU()
+            Assert.Equal(0, run.LastResult.Score)
+            Assert.Equal("D5 is empty", run.LastResult.Message)
+
+            ' Graded, the exercise is closed: the learner starts it again and types the formula.
+            run.Manager.StartAgain()
+            Dim sales As Xl.Worksheet = CType(excel.ActiveWorkbook.Sheets(1), Xl.Worksheet)
+            ' The stand-in keeps formulas without computing them: the cell holds the value Excel shows.
+            sales.Range("D5").Value = 750.0
+            sales.Range("D5").Formula = "=B5-C5"
+            run.Manager.TestCurrentAU()
+            Assert.Equal(100, run.LastResult.Score)
+            Assert.Equal("Well done", run.LastResult.Message)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Navigation_GoesToTheNextUnit_StartsAgain_AndQuitsOnlyWhenExcelIsNotBusy()
+        Using run As New Excel2013Run()
+            run.SetUnitStrings("AU4x6111", "File_SourceName_1", Excel2013Run.PracticeFile, "File_DestinationName_1", Excel2013Run.PracticeFile)
+            Dim excel As Xl._Application = StartSubtractUnit(run, "4x6111")
+            run.Manager.StartAgain()
+            Assert.Equal(2, Split(run.Output.ToString(), "AU 4x6110 InitComplete: Ok").Length - 1)
+
+            excel.Ready = False
+            Assert.False(run.Manager.Quit())
+            Assert.Contains("Excel is busy", run.Output.ToString())
+            excel.Ready = True
+
+            run.Manager.GoToNextAU()
+            Assert.Equal("4x6111", run.Manager.CurrentAU.Id)
+            Assert.Contains("AU 4x6111 InitComplete: Ok", run.Output.ToString())
+            Assert.True(run.Manager.Quit())
+        End Using
+    End Sub
+
+End Class

@@ -426,13 +426,35 @@ Namespace Global.Microsoft.Office.Interop.Word
             End Set
         End Property
         Public ReadOnly Property Range As New TextOnlyRange
+        ''' <summary>Where the control stands in the body (-1: nowhere, as in a header).</summary>
+        Friend pioStart As Integer = -1
+        Friend pioEnd As Integer = -1
     End Class
 
+    ''' <summary>The document's content controls, or those standing in a range of its body.</summary>
     Public Class ContentControls
         Inherits StandInCollection(Of ContentControl)
+        Private ReadOnly pioAll As ContentControls
+        Private ReadOnly pioWithin As Range
+
+        Public Sub New()
+        End Sub
+
+        Friend Sub New(ByVal all As ContentControls, ByVal within As Range)
+            pioAll = all
+            pioWithin = within
+            List.AddRange(all.List.Where(Function(c) c.pioStart >= within.Start AndAlso c.pioEnd <= within.End))
+        End Sub
+
         Public Function Add(Optional ByVal Type As WdContentControlType = WdContentControlType.wdContentControlRichText, Optional ByRef Range As Object = Nothing) As ContentControl
             Dim control As New ContentControl With {.Type = Type}
+            Dim at As Range = If(TryCast(Range, Range), pioWithin)
+            If at IsNot Nothing Then
+                control.pioStart = at.Start
+                control.pioEnd = at.End
+            End If
             List.Add(control)
+            If pioAll IsNot Nothing Then pioAll.List.Add(control)
             Return control
         End Function
     End Class
@@ -446,15 +468,18 @@ Namespace Global.Microsoft.Office.Interop.Word
         End Sub
     End Class
 
-    ''' <summary>A tracked change: its author, date and text.</summary>
+    ''' <summary>A tracked change: its author, date and text; accepted or rejected, it leaves the document's list.</summary>
     Public Class Revision
+        Friend Owner As Revisions
         Public Property Author As String = ""
         Public Property [Date] As DateTime = DateTime.Now
         Public Property Type As Integer = 1
         Public Property Range As Range
         Public Sub Accept()
+            If Owner IsNot Nothing Then Owner.List.Remove(Me)
         End Sub
         Public Sub Reject()
+            If Owner IsNot Nothing Then Owner.List.Remove(Me)
         End Sub
     End Class
 

@@ -1,5 +1,5 @@
 ' Stand-in for Word's object model (Microsoft.Office.Interop.Word): a document held in memory as
-' paragraphs (text and format), with its bookmarks, tables, shapes, sections and properties.
+' paragraphs (text and format), with its bookmarks, tables, shapes, sections, revisions and properties.
 ' SaveAs writes that state as XML to the file, and Open reads it back.
 Imports System.Runtime.InteropServices
 Imports System.Xml.Linq
@@ -326,6 +326,10 @@ Namespace Global.Microsoft.Office.Interop.Word
             For Each style As Style In Styles.Added
                 root.Add(style.Values.ToXml("Style"))
             Next
+            For Each r As Revision In Revisions
+                root.Add(New XElement("Revision", New XAttribute("Author", r.Author), New XAttribute("Date", r.Date.ToString("o")), New XAttribute("Type", r.Type),
+                                      If(r.Range Is Nothing, "", r.Range.Text)))
+            Next
             root.Save(file)
             Saved = True
         End Sub
@@ -379,6 +383,11 @@ Namespace Global.Microsoft.Office.Interop.Word
                 Dim style As New Style(DirectCast(Me, Document), "")
                 style.Values.FromXml(element)
                 Styles.Added.Add(style)
+            Next
+            For Each element As XElement In root.Elements("Revision")
+                Dim r As New Revision With {.Author = element.@Author, .Date = DateTime.Parse(element.@Date, Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.RoundtripKind),
+                                            .Type = CInt(element.@Type), .Range = New TextOnlyRange With {.Text = element.Value}, .Owner = Revisions}
+                Revisions.List.Add(r)
             Next
             Saved = True
         End Sub

@@ -83,6 +83,7 @@ Namespace Global.Microsoft.Office.Interop.Word
     Public Enum WdFieldType
         wdFieldEmpty = -1
         wdFieldIndexEntry = 4
+        wdFieldSequence = 12
         wdFieldTOC = 13
         wdFieldQuote = 35
         wdFieldPageRef = 37

@@ -184,7 +184,7 @@ Namespace Global.Microsoft.Office.Interop.Word
 
         Public ReadOnly Property ContentControls As ContentControls
             Get
-                Return pioDocument.ContentControls
+                Return New ContentControls(pioDocument.ContentControls, Me)
             End Get
         End Property
 
@@ -705,7 +705,12 @@ Namespace Global.Microsoft.Office.Interop.Word
 
         Friend Sub New(ByVal document As Document, ByVal start As Integer, ByVal text As String, Optional ByVal pattern As String = "\w+\s*|[^\w\s]\s*|\r")
             For Each match As System.Text.RegularExpressions.Match In System.Text.RegularExpressions.Regex.Matches(text, pattern)
-                pioRanges.Add(New Range(document, start + match.Index, start + match.Index + match.Length))
+                If document Is Nothing Then
+                    ' A text of its own (a field's result…): its pieces keep their text.
+                    pioRanges.Add(New TextOnlyRange With {.Text = match.Value})
+                Else
+                    pioRanges.Add(New Range(document, start + match.Index, start + match.Index + match.Length))
+                End If
             Next
         End Sub
 

@@ -204,4 +204,35 @@ Public Class PowerPoint2013Tests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub HyperlinkUnit_WantsALinkOnTheTextToTheLastSlide()
+        Using run As New PowerPoint2013Run()
+            run.WritePractice(5)
+            run.SetUnitStrings("AU2x6416", "Var_TextLinkSlide1", "Slide 1", "Var_TextSlide5", "Slide 5",
+                               "Html_Response_A", "Link the text", "Html_Response_B", "Keep the text", "Html_Response_C", "Link to the last slide", "Html_Response_D", "Add a link")
+            run.StartUnits("2x6416")
+            Assert.Contains("AU 2x6416 InitComplete: Ok", run.Output.ToString())
+            run.Manager.TestCurrentAU()
+            Assert.Equal("Add a link", run.LastResult.Message)
+
+            ' A link on the whole shape is not a link on its text.
+            run.Manager.StartAgain()
+            Dim slides As Ppt.Slides = PowerPoint2013Run.PowerPoint.ActivePresentation.Slides
+            Dim onShape As Ppt.ActionSetting = slides(1).Shapes(1).ActionSettings(Ppt.PpMouseActivation.ppMouseClick)
+            onShape.Action = Ppt.PpActionType.ppActionHyperlink
+            onShape.Hyperlink.SubAddress = slides(5).SlideID & ",5,Slide 5"
+            run.Manager.TestCurrentAU()
+            Assert.Equal(0, run.LastResult.Score)
+            Assert.Equal("Link the text", run.LastResult.Message)
+
+            run.Manager.StartAgain()
+            slides = PowerPoint2013Run.PowerPoint.ActivePresentation.Slides
+            Dim onText As Ppt.ActionSetting = slides(1).Shapes(1).TextFrame.TextRange.ActionSettings(Ppt.PpMouseActivation.ppMouseClick)
+            onText.Action = Ppt.PpActionType.ppActionHyperlink
+            onText.Hyperlink.SubAddress = slides(5).SlideID & ",5,Slide 5"
+            run.Manager.TestCurrentAU()
+            Assert.Equal(100, run.LastResult.Score)
+        End Using
+    End Sub
+
 End Class

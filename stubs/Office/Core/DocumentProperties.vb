@@ -27,15 +27,17 @@ Namespace Global.Microsoft.Office.Core
 
         Private ReadOnly items As New List(Of DocumentProperty)
 
-        ' Les propriétés intégrées d'Office, dans l'ordre de leurs numéros (WdBuiltInProperty, ...) :
-        ' S texte (vide au départ), D date, N nombre (sans valeur tant que l'application n'en donne pas).
+        ' Les propriétés intégrées d'Office, dans l'ordre de leurs numéros (les 30 de WdBuiltInProperty, puis
+        ' les quatre que la collection d'Office tient au-delà) : S texte (vide au départ), D date, N nombre
+        ' (sans valeur tant que l'application n'en donne pas).
         Private Shared ReadOnly BuiltInNames As String() = {
             "S Title", "S Subject", "S Author", "S Keywords", "S Comments", "S Template", "S Last Author",
             "S Revision Number", "S Application Name", "D Last Print Date", "D Creation Date", "D Last Save Time",
             "N Total Editing Time", "N Number of Pages", "N Number of Words", "N Number of Characters", "N Security",
             "S Category", "S Format", "S Manager", "S Company", "N Number of Bytes", "N Number of Lines",
             "N Number of Paragraphs", "N Number of Slides", "N Number of Notes", "N Number of Hidden Slides",
-            "N Number of Multimedia Clips", "S Hyperlink base", "N Number of Characters (with spaces)"}
+            "N Number of Multimedia Clips", "S Hyperlink base", "N Number of Characters (with spaces)",
+            "S Content type", "S Content status", "S Language", "S Document version"}
 
         ''' <summary>Des propriétés personnalisées (vides), ou les propriétés intégrées d'un document.</summary>
         Public Sub New(Optional builtIn As Boolean = False)

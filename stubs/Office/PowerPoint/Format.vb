@@ -722,16 +722,17 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
         End Property
     End Class
 
+    ''' <summary>The click and mouse-over actions of a shape or of a text range.</summary>
     Public Class ActionSettings
-        Private ReadOnly pioShape As Shape
+        Private ReadOnly pioAction As Func(Of PpMouseActivation, ActionSetting)
 
-        Friend Sub New(ByVal s As Shape)
-            pioShape = s
+        Friend Sub New(ByVal action As Func(Of PpMouseActivation, ActionSetting))
+            pioAction = action
         End Sub
 
         Default Public ReadOnly Property Item(ByVal Index As PpMouseActivation) As ActionSetting
             Get
-                Return pioShape.Action(Index)
+                Return pioAction(Index)
             End Get
         End Property
     End Class
@@ -791,18 +792,22 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
             End Set
         End Property
 
+        ''' <summary>A link on text (its action held by a run of the text) or on a whole shape.</summary>
         Public Property Type As MsoHyperlinkType
             Get
-                Return GetValue(Of MsoHyperlinkType)("Type", MsoHyperlinkType.msoHyperlinkShape)
+                Return GetValue(Of MsoHyperlinkType)("Type", If(pioParent IsNot Nothing AndAlso TypeOf pioParent.pioParent Is TextFormat, MsoHyperlinkType.msoHyperlinkRange, MsoHyperlinkType.msoHyperlinkShape))
             End Get
             Set(ByVal value As MsoHyperlinkType)
                 SetValue("Type", value)
             End Set
         End Property
 
+        ''' <summary>The linked text, as Slide.Hyperlinks found it, for a link on text.</summary>
+        Friend pioRangeText As String
+
         Public Property TextToDisplay As String
             Get
-                Return GetValue(Of String)("TextToDisplay", "")
+                Return GetValue(Of String)("TextToDisplay", If(pioRangeText, ""))
             End Get
             Set(ByVal value As String)
                 SetValue("TextToDisplay", value)

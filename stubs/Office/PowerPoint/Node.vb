@@ -58,6 +58,11 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
             Return CType(n, T)
         End Function
 
+        ''' <summary>Whether the part of that name was ever made.</summary>
+        Protected Function HasPart(ByVal name As String) As Boolean
+            Return pioParts.ContainsKey(name)
+        End Function
+
         ''' <summary>A copy of the part of that name, Nothing when it was never made.</summary>
         Friend Function PartCopy(ByVal name As String) As Node
             Dim n As Node = Nothing

@@ -260,13 +260,11 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
             End Get
         End Property
 
-        ''' <summary>The built-in properties (Office's 30, then "Content type" and "Content status"), dated from the presentation's creation.</summary>
+        ''' <summary>Office's built-in properties, dated from the presentation's creation.</summary>
         Public ReadOnly Property BuiltInDocumentProperties As DocumentProperties
             Get
                 If pioProperties Is Nothing Then
                     pioProperties = New DocumentProperties(True)
-                    pioProperties.Add("Content type", False, Value:="")
-                    pioProperties.Add("Content status", False, Value:="")
                     If HasValue("Created") Then pioProperties("Creation Date").Value = GetValue(Of Date)("Created")
                 End If
                 Return pioProperties
@@ -347,10 +345,15 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
         Inherits Node
         Implements _Slide
 
-        ''' <summary>The hyperlinks of the slide: those its shapes' click actions lead to.</summary>
+        ''' <summary>The hyperlinks of the slide: those its shapes' click actions lead to, and those on their text.</summary>
         Public ReadOnly Property Hyperlinks As Hyperlinks
             Get
-                Return New Hyperlinks(Shapes.Cast(Of Shape).Where(Function(s) s.ActionSettings(PpMouseActivation.ppMouseClick).Action = PpActionType.ppActionHyperlink).Select(Function(s) s.ActionSettings(PpMouseActivation.ppMouseClick).Hyperlink).ToArray())
+                Dim found As New List(Of Hyperlink)
+                For Each s As Shape In Shapes
+                    If s.ActionSettings(PpMouseActivation.ppMouseClick).Action = PpActionType.ppActionHyperlink Then found.Add(s.ActionSettings(PpMouseActivation.ppMouseClick).Hyperlink)
+                    If s.HasTextFrame = MsoTriState.msoTrue Then found.AddRange(s.TextFrame.Hyperlinks())
+                Next
+                Return New Hyperlinks(found.ToArray())
             End Get
         End Property
 

@@ -308,7 +308,7 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
 
         Public ReadOnly Property ActionSettings As ActionSettings
             Get
-                Return New ActionSettings(Me)
+                Return New ActionSettings(AddressOf Action)
             End Get
         End Property
 

@@ -125,6 +125,30 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
         Public Sub DeleteText()
             TextRange.Text = ""
         End Sub
+
+        ''' <summary>The hyperlinks on the text: one per stretch of a paragraph whose runs lead to the same place, that stretch its text to display.</summary>
+        Friend Function Hyperlinks() As List(Of Hyperlink)
+            Dim found As New List(Of Hyperlink)
+            For Each p As Paragraph In Paragraphs
+                Dim offset As Integer = 0
+                Dim current As Hyperlink = Nothing
+                For Each r As TextFormat In p.RunsIn(0, p.Text.Length)
+                    Dim n As Integer = r.Get(Of Integer)("Length", 0)
+                    Dim h As Hyperlink = r.ClickHyperlink()
+                    If h Is Nothing Then
+                        current = Nothing
+                    ElseIf current IsNot Nothing AndAlso (h Is current OrElse (h.Address = current.Address AndAlso h.SubAddress = current.SubAddress)) Then
+                        current.pioRangeText &= p.Text.Substring(offset, n)
+                    Else
+                        current = h
+                        current.pioRangeText = p.Text.Substring(offset, n)
+                        found.Add(current)
+                    End If
+                    offset += n
+                Next
+            Next
+            Return found
+        End Function
     End Class
 
     ''' <summary>
@@ -290,6 +314,23 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
                 Return Part(Of TextFormat)("Bullet")
             End Get
         End Property
+
+        ''' <summary>The click or mouse-over action of a run's text (a hyperlink on the text).</summary>
+        Friend Function Action(ByVal activation As PpMouseActivation) As ActionSetting
+            Return Part(Of ActionSetting)("Action" & CInt(activation))
+        End Function
+
+        ''' <summary>The run's text takes that action, the one of the runs before it in its range.</summary>
+        Friend Sub ShareAction(ByVal activation As PpMouseActivation, ByVal setting As ActionSetting)
+            SetPart("Action" & CInt(activation), setting)
+        End Sub
+
+        ''' <summary>The hyperlink a click on the run's text follows, Nothing when it has none.</summary>
+        Friend Function ClickHyperlink() As Hyperlink
+            If Not HasPart("Action" & CInt(PpMouseActivation.ppMouseClick)) Then Return Nothing
+            Dim a As ActionSetting = Action(PpMouseActivation.ppMouseClick)
+            Return If(a.Action = PpActionType.ppActionHyperlink, a.Hyperlink, Nothing)
+        End Function
     End Class
 
     ''' <summary>
@@ -407,17 +448,38 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
             End Set
         End Property
 
+        ''' <summary>The runs of the range's characters.</summary>
+        Private Function CoveredRuns() As TextFormat()
+            If pioStart >= 0 Then
+                Dim p As Paragraph = Covered(0)
+                Dim st As Integer = Math.Min(pioStart, p.Text.Length)
+                Return p.RunsIn(st, Math.Min(pioLength, p.Text.Length - st))
+            End If
+            Return Covered.SelectMany(Function(p) p.RunsIn(0, p.Text.Length)).ToArray()
+        End Function
+
         ''' <summary>The character format of the range, run by run (a value differing from run to run reads as mixed).</summary>
         Public ReadOnly Property Font As Font
             Get
-                If pioStart >= 0 Then
-                    Dim p As Paragraph = Covered(0)
-                    Dim st As Integer = Math.Min(pioStart, p.Text.Length)
-                    Return New Font(p.RunsIn(st, Math.Min(pioLength, p.Text.Length - st)))
-                End If
-                Return New Font(Covered.SelectMany(Function(p) p.RunsIn(0, p.Text.Length)).ToArray())
+                Return New Font(CoveredRuns())
             End Get
         End Property
+
+        ''' <summary>The actions of the range's text: all its runs hold one, so a hyperlink set here covers the whole range.</summary>
+        Public ReadOnly Property ActionSettings As ActionSettings
+            Get
+                Return New ActionSettings(AddressOf TextAction)
+            End Get
+        End Property
+
+        Private Function TextAction(ByVal activation As PpMouseActivation) As ActionSetting
+            Dim runs As TextFormat() = CoveredRuns()
+            Dim setting As ActionSetting = runs(0).Action(activation)
+            For Each r As TextFormat In runs.Skip(1)
+                r.ShareAction(activation, setting)
+            Next
+            Return setting
+        End Function
 
         Public ReadOnly Property ParagraphFormat As ParagraphFormat
             Get

@@ -2,6 +2,7 @@
 ' as the host drives it, the learner's work done on the stand-in Outlook or the animation's variables.
 Imports Microsoft.Win32
 Imports TelbeFen.Mediaplus.Client.Plugin.Base.V1.Forms
+Imports Ol = Microsoft.Office.Interop.Outlook
 
 Public Class OutlookTests
 
@@ -9,6 +10,41 @@ Public Class OutlookTests
     Private Shared Sub StartReadingPaneUnit(run As OutlookRun)
         run.SetUnitStrings("AU7x8102", "Html_Response_SRF", "Show the reading pane")
         run.StartUnits("7x8102")
+    End Sub
+
+    ''' <summary>Where Outlook keeps the user's signatures (HKCU Common\General "Signatures").</summary>
+    Private Shared ReadOnly Signatures As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "Microsoft", "Signatures")
+
+    ''' <summary>AU7x8211 (interactive, needs no prepared item) asks the learner to create the JALRALOR signature.</summary>
+    Private Shared Function StartSignatureUnit(run As OutlookRun) As Ol._Application
+        If Directory.Exists(Signatures) Then Directory.Delete(Signatures, True)
+        run.SetUnitStrings("AU7x8211", "Html_Response_SRF", "Create the signature", "var_directoryinfo", "files",
+                           "General_Message_D", "The signature has no text")
+        run.StartUnits("7x8211")
+        Return OutlookRun.Outlook
+    End Function
+
+    ''' <summary>What Outlook writes when the learner saves a signature named JALRALOR.</summary>
+    Private Shared Sub SaveSignature(ParamArray files As String())
+        Directory.CreateDirectory(Path.Combine(Signatures, "JALRALOR_files"))
+        For Each name As String In files
+            File.WriteAllText(Path.Combine(Signatures, name), "Paul Martin")
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub InteractiveUnit_GivesFullScoreOnlyForTheLearnersWork()
+        Using run As New OutlookRun()
+            StartSignatureUnit(run)
+            run.Manager.TestCurrentAU()
+            Assert.Equal(0, run.LastResult.Score)
+            Assert.Equal("Create the signature", run.LastResult.Message)
+
+            SaveSignature("JALRALOR.htm", "JALRALOR.txt")
+            run.Manager.TestCurrentAU()
+            Assert.Equal(100, run.LastResult.Score)
+            Assert.Equal("Well done", run.LastResult.Message)
+        End Using
     End Sub
 
     ''' <summary>An animation unit (graded from the animation's Bravo variable): its page and its table.</summary>
@@ -87,6 +123,37 @@ Public Class OutlookTests
             run.SetStrings("AU7x8102", "ApplicationProcessName", "OUTLOOK")
             run.StartUnits("7x8102")
             Assert.Contains("Exception: [74541688] TelbeFen.Common.Exceptions.WindowsApplicationException", run.Output.ToString())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TestComplete_RestoresTheQuickSearchSettingWhenTheLearnerClosedOutlook()
+        Const options As String = "Software\Microsoft\Office\16.0\Outlook\Options\General"
+        Registry.CurrentUser.CreateSubKey(options).Close()
+        Using run As New OutlookRun()
+            StartSignatureUnit(run).Quit()
+            Assert.Equal("60,", Registry.CurrentUser.OpenSubKey(options).GetValue("PONT_STRING"))
+            Assert.True(run.Manager.Quit())
+            Assert.Null(Registry.CurrentUser.OpenSubKey(options).GetValue("PONT_STRING"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PreTest_AsksForAnOutlookWindowAndForTheSignaturesText()
+        Using run As New OutlookRun()
+            Dim outlook As Ol._Application = StartSignatureUnit(run)
+            SaveSignature("JALRALOR.htm")
+            run.Manager.TestCurrentAU()
+            Assert.Contains("Message [Warning] The signature has no text", run.Output.ToString())
+            Assert.Contains("AU 7x8211 PreTest: ShowDialogAndStartAgain", run.Output.ToString())
+            Assert.Null(run.LastResult)
+
+            For Each explorer As Ol.Explorer In outlook.Explorers
+                explorer.Close()
+            Next
+            run.Manager.TestCurrentAU()
+            Assert.Contains("Message [Warning] No Outlook window", run.Output.ToString())
+            Assert.Null(run.LastResult)
         End Using
     End Sub
 

@@ -185,6 +185,28 @@ Public Class AccessTests
         Assert.Equal("Ce n'est pas la bonne base", run.LastResult.Message)
     End Sub
 
+    <Fact>
+    Public Sub TotalsRowAU_ScoresTheTotalsRowSavedWithTheTable()
+        run.SetStrings("AU1x6114", "File_SourceName_1", DatabaseName, "File_DestinationName_1", DatabaseName,
+                       "JalralorExercise_Folder", ExerciseFolder, "HtmlWellDone", "Bien joué", "Var_Table", "T1",
+                       "Html_Response_A", "Affichez les totaux")
+        Dim manager = Start("1x6114")
+        ' The learner shows the table's totals row, hides it again, and shows the table as a PivotTable.
+        Access.CommandBars.ExecuteMso("RecordsTotals")
+        Access.CommandBars.ExecuteMso("RecordsTotals")
+        Access.DoCmd.OpenTable("T1", AcView.acViewPivotTable)
+        Assert.True(manager.TestCurrentAU(), run.Output.ToString())
+        Assert.Equal(0, run.LastResult.Score)
+        Assert.Equal("Affichez les totaux", run.LastResult.Message)
+
+        manager.StartAgain()
+        Access.CommandBars.ExecuteMso("RecordsTotals")
+        Access.DoCmd.OpenTable("T1", AcView.acViewPivotTable)
+        Assert.True(manager.TestCurrentAU(), run.Output.ToString())
+        Assert.Equal(100, run.LastResult.Score)
+        Assert.Equal("Bien joué", run.LastResult.Message)
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         run.Dispose()
         For Each left As ApplicationClass In ApplicationClass.Running

@@ -60,6 +60,10 @@ Namespace Global.Microsoft.Office.Interop.Access
                 If Not pressed.Remove(idMso) Then pressed.Add(idMso)
             ElseIf dialogs.Contains(idMso) Then
                 RequireDatabase()
+            ElseIf idMso = "RecordsTotals" Then
+                ' Totals: shows or hides the active datasheet's totals row.
+                Dim sheet As Form = Screen.ActiveDatasheet
+                sheet.TotalsRow = Not sheet.TotalsRow
             Else
                 Throw New COMException("The control '" & idMso & "' is not available.", &H80004005)
             End If
@@ -486,7 +490,8 @@ Namespace Global.Microsoft.Office.Interop.Access
             o.CurrentView = If(view = AcView.acViewDesign, AcCurrentView.acCurViewDesign,
                             If(type = AcObjectType.acReport, If(view = AcView.acViewNormal OrElse view = AcView.acViewPreview, AcCurrentView.acCurViewPreview, AcCurrentView.acCurViewReportBrowse),
                             If(view = AcView.acViewLayout, AcCurrentView.acCurViewLayout,
-                            If(type = AcObjectType.acForm, AcCurrentView.acCurViewFormBrowse, AcCurrentView.acCurViewDatasheet))))
+                            If(view = AcView.acViewPivotTable, AcCurrentView.acCurViewPivotTable,
+                            If(type = AcObjectType.acForm, AcCurrentView.acCurViewFormBrowse, AcCurrentView.acCurViewDatasheet)))))
             o.View.CurrentView = o.CurrentView
             owner.ActiveObject = o
             Return o

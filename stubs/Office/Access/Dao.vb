@@ -2,8 +2,8 @@
 ' A database file is an SQLite file: its tables are the database's tables; as in Access, the system
 ' table MSysObjects lists the other objects (Type as AcObjectType: saved queries with their SQL, forms
 ' and reports with their XML definition, see Forms.vb) and when each table was created and changed;
-' MSysProperties holds the database's and the fields' properties. The queries and tables are run by
-' SQLite (Mono.Data.Sqlite).
+' MSysProperties holds the database's, the tables' and the fields' properties. The queries and tables
+' are run by SQLite (Mono.Data.Sqlite).
 Imports System.Data
 Imports System.Runtime.InteropServices
 Imports Mono.Data.Sqlite
@@ -360,6 +360,13 @@ Namespace Global.Microsoft.Office.Interop.Access.Dao
             Return Scalar("SELECT Value FROM MSysProperties WHERE Object = @p COLLATE NOCASE AND Field = @p1 COLLATE NOCASE AND Name = @p2 COLLATE NOCASE", table, field, name)
         End Function
 
+        ''' <summary>Saves a table's property (field "") or a field's, as Access does when it saves a design or a layout.</summary>
+        Friend Sub SetFieldProperty(ByVal table As String, ByVal field As String, ByVal name As String, ByVal value As Object)
+            Run("CREATE TABLE IF NOT EXISTS MSysProperties (Object TEXT, Field TEXT, Name TEXT, Value)")
+            Run("DELETE FROM MSysProperties WHERE Object = @p COLLATE NOCASE AND Field = @p1 COLLATE NOCASE AND Name = @p2 COLLATE NOCASE", table, field, name)
+            Run("INSERT INTO MSysProperties (Object, Field, Name, Value) VALUES (@p, @p1, @p2, @p3)", table, field, name, value)
+        End Sub
+
     End Class
 
     Public Class TableDefs
@@ -435,10 +442,16 @@ Namespace Global.Microsoft.Office.Interop.Access.Dao
             End Get
         End Property
 
+        ''' <summary>Its name and its saved properties (TotalsRow, once its datasheet's layout is saved).</summary>
         Public ReadOnly Property Properties As Properties
             Get
                 Dim all As New Properties()
                 all.Add(New [Property] With {.Name = "Name", .Value = Name})
+                If database.HasTable("MSysProperties") Then
+                    For Each row As Object() In database.Rows("SELECT Name, Value FROM MSysProperties WHERE Object = @p COLLATE NOCASE AND Field = ''", Name)
+                        all.Add(New [Property] With {.Name = CStr(row(0)), .Value = row(1)})
+                    Next
+                End If
                 Return all
             End Get
         End Property

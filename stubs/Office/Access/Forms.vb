@@ -632,6 +632,17 @@ Namespace Global.Microsoft.Office.Interop.Access
         ''' <summary>Changed since opened (design) or a record being edited.</summary>
         Public Property Dirty As Boolean
         Public Property Modal As Boolean
+
+        ''' <summary>A table's datasheet shows its totals row (Totals); saving its layout keeps it as the table's TotalsRow.</summary>
+        Friend Property TotalsRow As Boolean
+            Get
+                Return GetValue(Of Boolean)("TotalsRow")
+            End Get
+            Set(value As Boolean)
+                SetValue("TotalsRow", value)
+            End Set
+        End Property
+
         Public Property CurrentView As AcCurrentView
 
         ''' <summary>The current record's number (1-based) in a datasheet.</summary>
@@ -739,6 +750,10 @@ Namespace Global.Microsoft.Office.Interop.Access
 
         ''' <summary>Writes the definition into the database.</summary>
         Friend Sub SaveDefinition()
+            ' A table's layout: Access keeps TotalsRow once the totals row has been shown.
+            If ObjectType = AcObjectType.acTable AndAlso Values.ContainsKey("TotalsRow") Then
+                Application.RequireDatabase().SetFieldProperty(Name, "", "TotalsRow", TotalsRow)
+            End If
             If ObjectType <> AcObjectType.acForm AndAlso ObjectType <> AcObjectType.acReport Then Return
             Dim root As New XElement(Kind)
             Store(root)
@@ -820,6 +835,10 @@ Namespace Global.Microsoft.Office.Interop.Access
                 sheet.rows.Add((From f As Field In records.Fields Select f.Value).ToArray())
                 records.MoveNext()
             Loop
+            If type = AcObjectType.acTable Then
+                Dim totals As Object = application.RequireDatabase().FieldProperty(name, "", "TotalsRow")
+                If totals IsNot Nothing Then sheet.TotalsRow = CBool(totals)
+            End If
             ' The focus is on the first column of the first record.
             sheet.ActiveControl = sheet.AllControls.FirstOrDefault()
             sheet.Dirty = False

@@ -183,11 +183,12 @@ Namespace Global.TelbeFen.Mediaplus.Client.Plugin.Base.V1.Component
             StartCurrentAU()
         End Sub
 
-        ''' <summary>Quits when BeforeQuit allows it, else shows its message.</summary>
+        ''' <summary>Quits when BeforeQuit allows it (the assigned unit completed, its application hidden), else shows its message.</summary>
         Protected Overridable Sub FormsManagerOnQuit()
             Dim content As MessageBoxContent = Nothing
             If BeforeQuit(content) Then
                 CompleteCurrentAU()
+                If pioCurrentAU IsNot Nothing Then RunHook(AddressOf HideApplication)
                 pioQuitted = True
             ElseIf content IsNot Nothing Then
                 ShowMessage(content)
@@ -237,12 +238,24 @@ Namespace Global.TelbeFen.Mediaplus.Client.Plugin.Base.V1.Component
                 Return
             End Try
             pioCompleted = False
-            If RunPhase("PreInit", Function() pioCurrentAU.PreInit()) AndAlso
-               RunPhase("Init", Function() pioCurrentAU.Init()) AndAlso
-               RunPhase("InitComplete", Function() pioCurrentAU.InitComplete()) Then
-                ShowApplication()
-                SetFocusApplication()
+            RunHook(AddressOf SuspendApplicationLayout)
+            Dim ready As Boolean = RunPhase("PreInit", Function() pioCurrentAU.PreInit()) AndAlso
+                                   RunPhase("Init", Function() pioCurrentAU.Init()) AndAlso
+                                   RunPhase("InitComplete", Function() pioCurrentAU.InitComplete())
+            RunHook(AddressOf ResumeApplicationLayout)
+            If ready Then
+                RunHook(AddressOf ShowApplication)
+                RunHook(AddressOf SetFocusApplication)
             End If
+        End Sub
+
+        ''' <summary>Runs a notification of the component; an exception is reported through ExceptionThrown.</summary>
+        Private Sub RunHook(ByVal hook As Action)
+            Try
+                hook()
+            Catch ex As Exception
+                RaiseEvent ExceptionThrown(ex.ToString())
+            End Try
         End Sub
 
         ''' <summary>The class AU&lt;id&gt; of the component's assembly, else what the component's factory creates.</summary>

@@ -20,11 +20,15 @@ Public Class Excel2013Tests
             Assert.Equal(0, run.LastResult.Score)
             Assert.Equal("D5 is empty", run.LastResult.Message)
 
-            ' Graded, the exercise is closed: the learner starts it again and types the formula.
+            ' Graded, the exercise is closed: the learner starts it again and types a formula that divides by an empty cell.
+            run.Manager.StartAgain()
+            CType(excel.ActiveWorkbook.Sheets(1), Xl.Worksheet).Range("D5").Formula = "=B5/C6"
+            run.Manager.TestCurrentAU()
+            Assert.Equal(0, run.LastResult.Score)
+            Assert.Equal("D5 gives an error", run.LastResult.Message)
+
             run.Manager.StartAgain()
             Dim sales As Xl.Worksheet = CType(excel.ActiveWorkbook.Sheets(1), Xl.Worksheet)
-            ' The stand-in keeps formulas without computing them: the cell holds the value Excel shows.
-            sales.Range("D5").Value = 750.0
             sales.Range("D5").Formula = "=B5-C5"
             run.Manager.TestCurrentAU()
             Assert.Equal(100, run.LastResult.Score)

@@ -111,7 +111,7 @@ Namespace Global.Microsoft.Office.Interop.Excel
             Dim r As Integer = Row, c As Integer = Column
             Dim dr As Integer = If(Direction = XlDirection.xlDown, 1, If(Direction = XlDirection.xlUp, -1, 0))
             Dim dc As Integer = If(Direction = XlDirection.xlToRight, 1, If(Direction = XlDirection.xlToLeft, -1, 0))
-            Dim filled As Func(Of Integer, Integer, Boolean) = Function(rr, cc) pioSheet.GetCell(rr, cc, False)?.Value IsNot Nothing
+            Dim filled As Func(Of Integer, Integer, Boolean) = Function(rr, cc) Formulas.ValueOf(pioSheet, pioSheet.GetCell(rr, cc, False)) IsNot Nothing
             If filled(r, c) AndAlso filled(r + dr, c + dc) Then
                 Do While r + dr >= 1 AndAlso c + dc >= 1 AndAlso filled(r + dr, c + dc)
                     r += dr : c += dc
@@ -159,11 +159,11 @@ Namespace Global.Microsoft.Office.Interop.Excel
         ''' <summary>A cell's value, or a 2-D array (1-based) for several cells.</summary>
         Public Property Value(Optional ByVal RangeValueDataType As Object = Nothing, Optional ByVal unused As Object = Nothing) As Object
             Get
-                If Row = LastRow AndAlso Column = LastColumn Then Return First(False)?.Value
+                If Row = LastRow AndAlso Column = LastColumn Then Return Formulas.ValueOf(pioSheet, First(False))
                 Dim values(,) As Object = CType(Array.CreateInstance(GetType(Object), New Integer() {LastRow - Row + 1, LastColumn - Column + 1}, New Integer() {1, 1}), Object(,))
                 For r As Integer = Row To LastRow
                     For c As Integer = Column To LastColumn
-                        values(r - Row + 1, c - Column + 1) = pioSheet.GetCell(r, c, False)?.Value
+                        values(r - Row + 1, c - Column + 1) = Formulas.ValueOf(pioSheet, pioSheet.GetCell(r, c, False))
                     Next
                 Next
                 Return values
@@ -192,10 +192,11 @@ Namespace Global.Microsoft.Office.Interop.Excel
             End Set
         End Property
 
-        ''' <summary>A value typed in: a text starting with "=" is a formula.</summary>
+        ''' <summary>A value typed in: a text starting with "=" is a formula (its value is computed when read).</summary>
         Private Shared Sub SetValue(ByVal x As Cell, ByVal v As Object)
             If TypeOf v Is String AndAlso CStr(v).StartsWith("=") Then
                 x.Formula = CStr(v)
+                x.Value = Nothing
             Else
                 x.Formula = Nothing
                 x.Value = If(TypeOf v Is String AndAlso CStr(v) = "", Nothing, v)
@@ -242,14 +243,15 @@ Namespace Global.Microsoft.Office.Interop.Excel
         Public ReadOnly Property Text As Object
             Get
                 Dim x As Cell = First(False)
-                If x Is Nothing OrElse x.Value Is Nothing Then Return ""
-                If TypeOf x.Value Is IFormattable AndAlso x.NumberFormat <> "General" AndAlso Not TypeOf x.Value Is String Then
+                Dim v As Object = Formulas.Shown(pioSheet, x)
+                If v Is Nothing Then Return ""
+                If TypeOf v Is IFormattable AndAlso x.NumberFormat <> "General" AndAlso Not TypeOf v Is String Then
                     Try
-                        Return CType(x.Value, IFormattable).ToString(x.NumberFormat.Replace("""", ""), Globalization.CultureInfo.CurrentCulture)
+                        Return CType(v, IFormattable).ToString(x.NumberFormat.Replace("""", ""), Globalization.CultureInfo.CurrentCulture)
                     Catch ex As FormatException
                     End Try
                 End If
-                Return Convert.ToString(x.Value, Globalization.CultureInfo.CurrentCulture)
+                Return Convert.ToString(v, Globalization.CultureInfo.CurrentCulture)
             End Get
         End Property
 

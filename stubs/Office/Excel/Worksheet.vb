@@ -1,6 +1,6 @@
 ' Stand-in for Excel's object model (Microsoft.Office.Interop.Excel): worksheets, their cells and
-' ranges. A cell holds a value, a formula (kept as written: nothing computes it), a number format and
-' a note; a range is a rectangle of cells of one sheet.
+' ranges. A cell holds a value, a formula (computed when its value is read: Formula.vb), a number format
+' and a note; a range is a rectangle of cells of one sheet.
 Imports System.Runtime.InteropServices
 Imports System.Text.RegularExpressions
 Imports System.Xml.Linq

@@ -1,9 +1,9 @@
-Option Explicit On
+Imports MsOutlook = Microsoft.Office.Interop.Outlook
 
 Namespace Tools
 
     ''' <summary>
-    ''' Mise en place des vues de dossier de l'exercice, comme dans la version 2013 de ce composant.
+    ''' Mise en place des vues de dossier de l'exercice (compilée aussi dans la version 2016 de ce composant).
     ''' </summary>
     Partial Friend Class JalralorFolderManager
 
@@ -13,15 +13,15 @@ Namespace Tools
         ''' view. A sortField that does not belong to the chosen view type is ignored. For example,
         ''' the default byReceivedDate changes nothing on calendar, contact or task views.
         ''' </summary>
-        Public Sub applyFolderView(ByVal nameView As String, ByVal folder As Microsoft.Office.Interop.Outlook.MAPIFolder, ByVal viewType As viewType, Optional ByVal sortField As sort = sort.byReceivedDate, Optional ByVal isDescending As Boolean = False)
+        Public Sub applyFolderView(ByVal nameView As String, ByVal folder As MsOutlook.MAPIFolder, ByVal viewType As viewType, Optional ByVal sortField As sort = sort.byReceivedDate, Optional ByVal isDescending As Boolean = False)
 
-            Dim messageView As Microsoft.Office.Interop.Outlook.TableView = Nothing
-            Dim calendarView As Microsoft.Office.Interop.Outlook.CalendarView = Nothing
-            Dim contactListView As Microsoft.Office.Interop.Outlook.TableView = Nothing
-            Dim contactPeopleView As Microsoft.Office.Interop.Outlook.PeopleView = Nothing
-            Dim contactBusinessCardView As Microsoft.Office.Interop.Outlook.BusinessCardView = Nothing
-            Dim noteView As Microsoft.Office.Interop.Outlook.IconView = Nothing
-            Dim taskView As Microsoft.Office.Interop.Outlook.TableView = Nothing
+            Dim messageView As MsOutlook.TableView = Nothing
+            Dim calendarView As MsOutlook.CalendarView = Nothing
+            Dim contactListView As MsOutlook.TableView = Nothing
+            Dim contactPeopleView As MsOutlook.PeopleView = Nothing
+            Dim contactBusinessCardView As MsOutlook.BusinessCardView = Nothing
+            Dim noteView As MsOutlook.IconView = Nothing
+            Dim taskView As MsOutlook.TableView = Nothing
 
 
             Select Case viewType
@@ -31,7 +31,7 @@ Namespace Tools
                         folder.Views.Item(nameView).Delete()
                     End If
 
-                    messageView = folder.Views.Add(nameView, Microsoft.Office.Interop.Outlook.OlViewType.olTableView, Microsoft.Office.Interop.Outlook.OlViewSaveOption.olViewSaveOptionThisFolderOnlyMe)
+                    messageView = folder.Views.Add(nameView, MsOutlook.OlViewType.olTableView, MsOutlook.OlViewSaveOption.olViewSaveOptionThisFolderOnlyMe)
                     messageView.ShowReadingPane = True
                     messageView.ShowItemsInGroups = True
 
@@ -55,17 +55,17 @@ Namespace Tools
                         folder.Views.Item(nameView).Delete()
                     End If
 
-                    calendarView = folder.Views.Add(nameView, Microsoft.Office.Interop.Outlook.OlViewType.olCalendarView, Microsoft.Office.Interop.Outlook.OlViewSaveOption.olViewSaveOptionThisFolderOnlyMe)
+                    calendarView = folder.Views.Add(nameView, MsOutlook.OlViewType.olCalendarView, MsOutlook.OlViewSaveOption.olViewSaveOptionThisFolderOnlyMe)
 
                     Select Case sortField
                         Case sort.byDay
-                            calendarView.CalendarViewMode = Microsoft.Office.Interop.Outlook.OlCalendarViewMode.olCalendarViewDay
+                            calendarView.CalendarViewMode = MsOutlook.OlCalendarViewMode.olCalendarViewDay
 
                         Case sort.byWeek
-                            calendarView.CalendarViewMode = Microsoft.Office.Interop.Outlook.OlCalendarViewMode.olCalendarViewWeek
+                            calendarView.CalendarViewMode = MsOutlook.OlCalendarViewMode.olCalendarViewWeek
 
                         Case sort.byMonth
-                            calendarView.CalendarViewMode = Microsoft.Office.Interop.Outlook.OlCalendarViewMode.olCalendarViewMonth
+                            calendarView.CalendarViewMode = MsOutlook.OlCalendarViewMode.olCalendarViewMonth
 
                     End Select
 
@@ -77,7 +77,7 @@ Namespace Tools
                         folder.Views.Item(nameView).Delete()
                     End If
 
-                    contactListView = folder.Views.Add(nameView, Microsoft.Office.Interop.Outlook.OlViewType.olTableView, Microsoft.Office.Interop.Outlook.OlViewSaveOption.olViewSaveOptionThisFolderOnlyMe)
+                    contactListView = folder.Views.Add(nameView, MsOutlook.OlViewType.olTableView, MsOutlook.OlViewSaveOption.olViewSaveOptionThisFolderOnlyMe)
                     contactListView.SortFields.RemoveAll()
                     Select Case sortField
                         Case sort.byCategory
@@ -96,7 +96,7 @@ Namespace Tools
                         folder.Views.Item(nameView).Delete()
                     End If
 
-                    contactListView = folder.Views.Add(nameView, Microsoft.Office.Interop.Outlook.OlViewType.olTableView, Microsoft.Office.Interop.Outlook.OlViewSaveOption.olViewSaveOptionThisFolderOnlyMe)
+                    contactListView = folder.Views.Add(nameView, MsOutlook.OlViewType.olTableView, MsOutlook.OlViewSaveOption.olViewSaveOptionThisFolderOnlyMe)
                     contactListView.SortFields.RemoveAll()
                     Select Case sortField
                         Case sort.byCategory
@@ -134,7 +134,7 @@ Namespace Tools
                         folder.Views.Item(nameView).Delete()
                     End If
 
-                    contactPeopleView = folder.Views.Add(nameView, Microsoft.Office.Interop.Outlook.OlViewType.olPeopleView, Microsoft.Office.Interop.Outlook.OlViewSaveOption.olViewSaveOptionThisFolderOnlyMe)
+                    contactPeopleView = folder.Views.Add(nameView, MsOutlook.OlViewType.olPeopleView, MsOutlook.OlViewSaveOption.olViewSaveOptionThisFolderOnlyMe)
                     contactPeopleView.Save()
                     contactPeopleView.Apply()
 
@@ -143,7 +143,7 @@ Namespace Tools
                         folder.Views.Item(nameView).Delete()
                     End If
 
-                    contactBusinessCardView = folder.Views.Add(nameView, Microsoft.Office.Interop.Outlook.OlViewType.olBusinessCardView, Microsoft.Office.Interop.Outlook.OlViewSaveOption.olViewSaveOptionThisFolderOnlyMe)
+                    contactBusinessCardView = folder.Views.Add(nameView, MsOutlook.OlViewType.olBusinessCardView, MsOutlook.OlViewSaveOption.olViewSaveOptionThisFolderOnlyMe)
                     contactBusinessCardView.Save()
                     contactBusinessCardView.Apply()
 
@@ -155,8 +155,8 @@ Namespace Tools
 
                     ' Unlike the other branches, the note view is saved for all folders of this
                     ' type, not only this folder.
-                    noteView = folder.Views.Add(nameView, Microsoft.Office.Interop.Outlook.OlViewType.olIconView, Microsoft.Office.Interop.Outlook.OlViewSaveOption.olViewSaveOptionAllFoldersOfType)
-                    noteView.IconPlacement = Microsoft.Office.Interop.Outlook.OlIconViewPlacement.olIconDoNotArrange
+                    noteView = folder.Views.Add(nameView, MsOutlook.OlViewType.olIconView, MsOutlook.OlViewSaveOption.olViewSaveOptionAllFoldersOfType)
+                    noteView.IconPlacement = MsOutlook.OlIconViewPlacement.olIconDoNotArrange
 
                     noteView.SortFields.RemoveAll()
 
@@ -168,7 +168,7 @@ Namespace Tools
                         folder.Views.Item(nameView).Delete()
                     End If
 
-                    taskView = folder.Views.Add(nameView, Microsoft.Office.Interop.Outlook.OlViewType.olTableView, Microsoft.Office.Interop.Outlook.OlViewSaveOption.olViewSaveOptionThisFolderOnlyMe)
+                    taskView = folder.Views.Add(nameView, MsOutlook.OlViewType.olTableView, MsOutlook.OlViewSaveOption.olViewSaveOptionThisFolderOnlyMe)
                     taskView.SortFields.RemoveAll()
 
 
@@ -186,6 +186,7 @@ Namespace Tools
             End Select
 
         End Sub
+
 #End Region
 
     End Class

@@ -346,7 +346,7 @@ Friend Class AU3x8511
                 Dim objReadyState = My.Component.TestComplete.CommonTasks(Resources, False)
                 If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                     '''Si on n'a pas pu sauvegarder le score, on ferme tout pour libérer le dossier eleve de son appartenance.
-                    If objReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
+                    If objReadyState.ReadyState = ReadyState.EnuReadyState.None Then
                         ' If this cleanup succeeds, the original failing state is still returned.
                         ' Only a failed cleanup replaces it.
                         Dim objReadyState2 = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)

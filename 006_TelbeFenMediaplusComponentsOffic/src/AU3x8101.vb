@@ -261,7 +261,7 @@ Friend Class AU3x8101 : Inherits AssignedUnitModel
                 If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     ' Only NotReady still cleans the exercise folders. Other non-Ready states skip
                     ' cleaning but still shut Word down.
-                    If ReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                    If ReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                         closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
                         If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

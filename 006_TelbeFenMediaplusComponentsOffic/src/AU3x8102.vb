@@ -228,7 +228,7 @@ Class AU3x8102
             eTask = My.Component.TestComplete.CommonTasks(Me.Resources, False)
             If eTask.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 'Close the document if application is Off
-                If eTask.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If eTask.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim taskTmp As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths(Me.Resources), Me.Resources)
                     If taskTmp.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")

@@ -192,7 +192,7 @@ Friend Class AU3x8103
             If ReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' Only StartAgain triggers closing every file in the working and source
                 ' folders. Any other non-Ok state is returned as is, with files left open.
-                If ReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If ReadyState.ReadyState = ReadyState.EnuReadyState.None Then
                     'Lors de l'initialisation du composant, la fermeture des instances devait être ignoree.
                     'Comme le test de completion s'arrete à la premiere erreur, l'instance de Word n'a donc peut-etre pas ete fermee.
                     'Il faut donc la fermer maintenant.

@@ -383,7 +383,7 @@ Friend Class AU3x8104
 
                 ' Only NotReady triggers a cleanup of open files in the working and source
                 ' folders. Any other non-Ready state is returned without it.
-                If state.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If state.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     ' Tentative de fermeture des documents ouverts dans l'application Jalralor 
                     ' dans un dossier Source ou Working
                     Dim closeState As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Me.Resources, False), Resources)

@@ -366,7 +366,7 @@ Class AU3x8105
                 ' Only an Error state closes the files in the working and temporary folders
                 ' before returning; other non-Ok states return with those files left as they
                 ' are.
-                If oResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If oResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
 
                     'Fermer tous les fichiers / TaskManager
                     Dim result As AssignedUnit.ReadyState = _

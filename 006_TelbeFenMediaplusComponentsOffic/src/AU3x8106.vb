@@ -327,7 +327,7 @@ Partial Friend Class AU3x8106
                 ' folders before returning. Any other non-Ready result returns at once and
                 ' leaves them open. If that closing fails, its state is returned in place of
                 ' rsFiles.
-                If (rsFiles.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko) Then
+                If (rsFiles.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None) Then
                     ' rekuperation de fichier sources non enregistrés
                     Dim rsCloseFiles As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(
                         Me.Paths.WorkingFolder(Me.Resources),

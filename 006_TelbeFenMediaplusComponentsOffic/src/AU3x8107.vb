@@ -342,7 +342,7 @@ Friend Class AU3x8107
             If rs.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 ' Only NotReady closes the files left in the working and source folders before
                 ' returning. Any other non-Ready state returns at once and leaves them open.
-                If rs.ReadyState = AssignedUnit.ReadyState.enuReadyState.Ko Then
+                If rs.ReadyState = AssignedUnit.ReadyState.enuReadyState.None Then
                     ' -- Le traitement de fin de classe est bloqué par le test du développeur
                     ' je referme tous les documents dans le dossier de travail
                     ' Executons les actions de fermeture des fichiers et dossier créés

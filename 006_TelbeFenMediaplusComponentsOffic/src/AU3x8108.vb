@@ -305,7 +305,7 @@ Friend Class AU3x8108
             If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' On DisplayDialogAndCloseActivity the working files are closed before
                 ' returning. The saved parameters are not restored on this path.
-                If state.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If state.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim closeState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources),
                                                                                                      Me.Paths(Me.Resources, False),
                                                                                                      Me.Resources)

@@ -301,7 +301,7 @@ Friend Class AU3x8109
                 ' Only a Ko state closes every file in the working folders before leaving. If that
                 ' closing fails, its state is returned in place of Ko. Other non-Ok states return
                 ' without closing anything.
-                If rdyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If rdyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim closeState As AssignedUnit.ReadyState
                     closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
                     If (closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then

@@ -183,7 +183,7 @@ Friend Class AU3x8110
             If Not returnReadyState.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' KoUser is the only non-Ok state that triggers cleanup here. If that cleanup
                 ' fails, its state is returned instead of the one from CommonTasks.
-                If returnReadyState.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If returnReadyState.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     ' Fermer tout les fichiers dans les dossier de working et winword
                     Dim returnedReadyState As Base.AssignedUnit.ReadyState = V2016.Word.AssignedUnits.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.SourceFolder(Me.Resources), Me.Resources)
                     If returnedReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then

@@ -335,7 +335,7 @@ Friend Class AU3x8111
             If readyStateTestComplete.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 'Not ready : Try to close all the working file and the source file(just in case)
-                If readyStateTestComplete.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If readyStateTestComplete.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim readyStateCloseFiles = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Resources), Me.Paths.SourceFolder(Resources, False), Me.Resources)
 
                     'If cannot closeAllFilesInJalralorFolders(because of dialog), the final result has to be the dialog.

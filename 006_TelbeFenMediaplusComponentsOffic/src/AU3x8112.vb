@@ -361,7 +361,7 @@ Class AU3x8112
 
                 ' Only a FAILED state closes every file in the working and tmp folders; any
                 ' other non-success state returns at once and leaves the files open.
-                If ReturnValue.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If ReturnValue.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
 
                     'Fermeture de tous les documents ouverts par le plugin
                     Dim RV As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths(Resources, False), Me.Resources)

@@ -315,7 +315,7 @@ Friend Class AU3x8113
             ' anything.
             iravm = CPW.AssignedUnits.My.Component.TestComplete.CommonTasks(Me.Resources, False)
             If iravm.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
-                If iravm.ReadyState = AssignedUnit.ReadyState.enuReadyState.Ko Then
+                If iravm.ReadyState = AssignedUnit.ReadyState.enuReadyState.None Then
                     Dim iravmClose As AssignedUnit.ReadyState = CPW.AssignedUnits.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Resources), Me.Paths(Me.Resources, False), Resources)
                     If iravmClose.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                         CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")

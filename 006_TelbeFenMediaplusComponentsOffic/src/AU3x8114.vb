@@ -220,7 +220,7 @@ Friend Class AU3x8114
          If state.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
             ' On Abort, the files in the working folders are still closed before returning. If
             ' that closing fails, its state is returned instead of Abort.
-            If state.ReadyState = Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+            If state.ReadyState = Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                Dim closeState As Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths(Me.Resources), Me.Resources)
                If closeState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                   TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

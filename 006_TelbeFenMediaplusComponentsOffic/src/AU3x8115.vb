@@ -173,7 +173,7 @@ Friend Class AU3x8115
 				' Files are still open in the Jalralor folders, so they are closed here; even when
 				' that works, the non-Ok state is still returned and the remaining steps are
 				' skipped.
-				If oReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+				If oReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
 					'tous les fichiers ne sont pas fermés dans les répertoires jalralor, on ne peut pas supprimer le répertoire working, donc suppression de tous les fichiers
 					Dim oCloseReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Me.Resources), Paths.SourceFolder(Me.Resources, False), Me.Resources)
 					' A failed close takes priority over the original state.

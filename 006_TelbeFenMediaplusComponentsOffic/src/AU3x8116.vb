@@ -484,7 +484,7 @@ Friend Class AU3x8116
                 ' Only a KO state triggers the emergency close of files in the working folders.
                 ' Any other non-OK state is returned with no cleanup. If the close itself fails,
                 ' its state replaces the original one.
-                If (testCompleteResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko) Then  ' En cas d'erreur
+                If (testCompleteResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None) Then  ' En cas d'erreur
                     ' The two working-folder paths differ only by the second argument, which is
                     ' the same one PreInit passes when emptying the folder.
                     Dim tmp As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.WorkingFolder(Me.Resources, False), Me.Resources)

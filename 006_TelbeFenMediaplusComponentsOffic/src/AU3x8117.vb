@@ -344,7 +344,7 @@ Friend Class AU3x8117
             ' Only the Er state triggers closing all files in the working folders. Any other
             ' non-Ok state is returned with no cleanup.
             If Not (returnValue.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok) Then
-                If returnValue.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If returnValue.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     'Si une erreur se produit, refermer tous les fichiers ouvert et vider les dossiers utilisateur
                     '(Fichier utilisateurs,...)
                     Dim actionLocal As AssignedUnit.ReadyState =

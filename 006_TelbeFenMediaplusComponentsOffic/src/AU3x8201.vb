@@ -273,7 +273,7 @@ Friend Class AU3x8201
             ' restored or the working file is closed.
             If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Test de la valeur de retour
-                If objReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If objReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     ' A RUNNING state gets one attempt to close the files in the working
                     ' folders; if that attempt is not READY its state is returned, otherwise
                     ' the RUNNING state from the common tasks is.

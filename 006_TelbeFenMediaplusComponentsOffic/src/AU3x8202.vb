@@ -276,7 +276,7 @@ Friend Class AU3x8202
                 ' On Alert only, files in both working folders are closed before returning. If
                 ' that close fails, its state is returned instead of the Alert. Other
                 ' non-ready states return at once.
-                If valReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If valReadyState.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim valRS As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.WorkingFolder(Me.Resources, False), Me.Resources)
                     If valRS.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -279,7 +279,7 @@ Partial Friend Class AU3x8203
                 ' Forced path: files in the working folders are still closed. A failed close
                 ' result takes precedence over the forced result. The settings restore steps
                 ' below are not run on this path.
-                If result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim closeResult As AssignedUnit.ReadyState
                     closeResult = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
                     If Not closeResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then

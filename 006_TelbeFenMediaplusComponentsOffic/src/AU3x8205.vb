@@ -268,7 +268,7 @@ Friend Class AU3x8205
                 ' Only the False state triggers closing the working files before returning; other
                 ' non-True states return without it. If closing itself fails, its state is
                 ' returned and the CommonTasks state is dropped.
-                If oParamReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If oParamReadyState.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim oCloseReadyState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
                     If oCloseReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

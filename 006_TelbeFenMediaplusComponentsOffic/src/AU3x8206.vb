@@ -211,7 +211,7 @@ Friend Class AU3x8206
             Dim lerReturnValue As AssignedUnit.ReadyState
 
             lerReturnValue = My.Component.TestComplete.CommonTasks(Resources, False)
-            If lerReturnValue.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+            If lerReturnValue.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                 ' When the common checks fail, files in the working folders are closed before
                 ' returning. If that closing itself fails, its result is returned in place of the
                 ' failed check's result.

@@ -191,7 +191,7 @@ Friend Class AU3x8208
             If Not readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only a KO result closes the files in the working folders before returning.
                 ' Any other non-OK state returns at once and leaves the files open.
-                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths(Me.Resources, False), Me.Resources)
                     If Not closeState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")

@@ -225,7 +225,7 @@ Friend Class AU3x8209
 
             Dim lomReadyState As ReadyState = My.Component.TestComplete.CommonTasks(MyBase.Resources, False)
             If lomReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                If lomReadyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If lomReadyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     ' Only a NotOk result closes the working files before returning. Any other
                     ' non-Ok state returns with the files left open. If closing fails, its
                     ' state is returned in place of the original one.

@@ -205,7 +205,7 @@ Partial Class AU3x8210
             'Tâches communes à plusieurs UA (auto vérification, message de confirmation ...)
             Dim oReturnValue = My.Component.TestComplete.CommonTasks(Resources, False)
             If oReturnValue.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                If oReturnValue.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If oReturnValue.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     ' On SkipTestComplete, the working and image folders are still closed
                     ' before returning. If closing fails, its state is returned in place of
                     ' the skip state. Any other non-Proceed state returns without closing

@@ -236,7 +236,7 @@ Friend Class AU3x8211
             If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only NotReady closes the working-folder files first; any other non-Ready state
                 ' is returned with the files left as they are.
-                If ReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If ReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     'Ferme tous les fichiers du dossier de travail (sans message et sans sauvegarde)
                     Dim CloseReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
                     If CloseReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then

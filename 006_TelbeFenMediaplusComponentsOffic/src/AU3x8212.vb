@@ -281,7 +281,7 @@ Friend Class AU3x8212
                 ' On RebootNeeded the files in the working and source folders are still closed
                 ' before returning. If that close itself is not Ready, its state is returned
                 ' instead of RebootNeeded.
-                If resultReady.ReadyState = eBase.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If resultReady.ReadyState = eBase.AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim result As eBase.AssignedUnit.ReadyState = eTestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), _
                                               Paths.SourceFolder(Resources, False), Resources)
                     If result.ReadyState <> eBase.AssignedUnit.ReadyState.EnuReadyState.Ok Then

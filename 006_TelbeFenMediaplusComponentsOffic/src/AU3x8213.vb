@@ -303,7 +303,7 @@ Friend Class AU3x8213
             If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' Only a KO result closes the files in the working folder and the 3x folder
                 ' before returning. Any other non-OK state returns without closing anything.
-                If result.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If result.ReadyState = ReadyState.EnuReadyState.None Then
                     ' If closing fails, its result replaces the original KO result.
                     Dim resultfichires = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
                     If (resultfichires.ReadyState <> ReadyState.EnuReadyState.Ok) Then

@@ -261,7 +261,7 @@ Friend Class AU3x8214
                 ' Only NoWeAreNotReady triggers closing the files left in the working folders
                 ' before returning; any other non-ready state is returned as is, with the
                 ' files left open.
-                If state.ReadyState = wps.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If state.ReadyState = wps.AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim closeState As wps.AssignedUnit.ReadyState
                     ' If this cleanup fails, its state is returned in place of the original
                     ' one.

@@ -283,7 +283,7 @@ Friend Class AU3x8215
                 ' Files are closed only on Failed. Any other state that is not Ok returns with
                 ' the files still open. If closing fails, its result is returned instead of
                 ' the original one.
-                If ResultAction.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If ResultAction.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim ResultClose As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
                     If ResultClose.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

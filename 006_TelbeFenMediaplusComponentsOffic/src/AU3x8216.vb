@@ -272,7 +272,7 @@ Friend Class AU3x8216 : Inherits TelbeFen.Mediaplus.Components.Office.V2016.Word
             ' A state that is not Ready but also not Failed is returned without any cleanup.
             objState = EDA.TestComplete.CommonTasks(Resources, False)
             If objState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                If objState.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If objState.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim objState2 As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = _
                            EDA.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
                     If objState2.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then

@@ -188,7 +188,7 @@ Friend Class AU3x8217
                 ' here, but the learner's settings are not restored. Cancel is still returned
                 ' unless closing fails, in which case the close failure is returned instead.
                 ' Other non-Ok results return with nothing closed.
-                If result.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If result.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     'Exécuté dans le cas d'un clic sur le bouton "Précédent"
                     Dim closeResult As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources), Resources)
                     If closeResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then

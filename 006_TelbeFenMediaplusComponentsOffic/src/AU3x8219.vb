@@ -543,7 +543,7 @@ Partial Friend Class AU3x8219
             If testcomplete_Common.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' With a warning from the common tasks, files in the working and solution folders
                 ' are still closed. The warning state is returned unless that close fails.
-                If testcomplete_Common.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If testcomplete_Common.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim actionReturn As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFolder(Resources, False), Resources)
                     If actionReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -459,7 +459,7 @@ Friend Class AU3x8220 : Inherits AssignedUnitModel
 			' folders is closed first. If that closing fails, its state is returned instead of the
 			' original one. Any other failing state is returned with nothing closed.
 			If returnResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-				If returnResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+				If returnResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
 					Dim returnResultTestCompleteClose As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources), Resources)
 					If returnResultTestCompleteClose.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 						' Permet de tracer l'entrée dans le programme

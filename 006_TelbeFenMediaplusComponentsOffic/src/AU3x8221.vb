@@ -320,7 +320,7 @@ Friend Class AU3x8221
             If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
 
                 ' Met à jour que le code qui doit être exécuté avant la fermeture des documents
-                If state.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If state.ReadyState = ReadyState.EnuReadyState.None Then
                     ' Working-folder files are closed early only for a NotReady state; other
                     ' non-Ready states return at once. If closing fails, its state is returned
                     ' in place of the original one.

@@ -167,7 +167,7 @@ Friend Class AU3x8301
             ' still returned, so the caller must call TestComplete again to run the restore steps.
             If Not state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' que ce passera - t'il si le livre est encore ouverte
-                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim closeState As AssignedUnit.ReadyState
                     closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths(Me.Resources, False), Me.Resources)
                     If Not closeState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then

@@ -157,7 +157,7 @@ Friend Class AU3x8302
       If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
         ' Only a Continue state closes the files in the work and resource folders here; document
         ' and user settings are not restored on any non-Ok path.
-        If oReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
+        If oReadyState.ReadyState = ReadyState.EnuReadyState.None Then
           'Fermeture de tous les documents dans les répertoires \work et \ dans jalralor
           Dim oCloseReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.SourceFolder(Me.Resources, False), Me.Resources)
           ' A failed close is reported in place of the Continue state, which is returned only

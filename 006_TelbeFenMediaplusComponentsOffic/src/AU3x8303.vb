@@ -225,7 +225,7 @@ Class AU3x8303
             oReadyState = My.Component.TestComplete.CommonTasks(Resources, False)
 
             If oReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                If oReadyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If oReadyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim oCloseState As Base.AssignedUnit.ReadyState
                     oCloseState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
 

@@ -184,7 +184,7 @@ Friend Class AU3x8304
                 ' Only a Setup state first closes every file in the working and source
                 ' folders. If that close fails, its own state is returned instead of the Setup
                 ' state.
-                If rs.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If rs.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim rs1 As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFolder(Resources, False), Resources)
                     If rs1.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -264,7 +264,7 @@ Class AU3x8305
         Try
             resultat = My.Component.TestComplete.CommonTasks(Me.Resources, False)
             If resultat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                If resultat.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If resultat.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim resFermeture As AssignedUnit.ReadyState
                     ' Only a NotReady result closes the files in the working folders before
                     ' returning. Other non-Ready states leave them open. If the close fails,

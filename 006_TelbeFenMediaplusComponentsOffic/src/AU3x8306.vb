@@ -319,7 +319,7 @@ Friend Class AU3x8306
                 ' before returning. If that close fails, its state is returned instead of the
                 ' original one. Any other non-ready state returns at once, with nothing closed
                 ' and no settings restored.
-                If oReadyState.ReadyState = ReadyState.enuReadyState.Ko Then
+                If oReadyState.ReadyState = ReadyState.enuReadyState.None Then
                     ' The working folder and the Jalralor folder are both passed, so files
                     ' left open in either are closed.
                     Dim oCloseReadyState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)

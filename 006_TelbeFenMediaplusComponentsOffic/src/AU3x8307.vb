@@ -331,7 +331,7 @@ Friend Class AU3x8307
                 ' Only a NOT_READY result closes the files in the working folders before
                 ' returning. Any other non-ready state is returned as it is, and no settings
                 ' are restored in either case.
-                If (retour.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko) Then
+                If (retour.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None) Then
                     'We check existing file(s) when the work is reconced ok by the user
                     Dim mobjReturn As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
                     If mobjReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then

@@ -171,7 +171,7 @@ Friend Class AU3x8308
                 ' Only NeedIntervention tries to close the files in the work folders. If that
                 ' close does not end Ready, its state is returned. Otherwise the first state
                 ' is returned, so no settings are restored on this path.
-                If returnState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If returnState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     'ajout du 27/01/2011 : avant CloseOtherFiles
                     Dim closeState As AssignedUnit.ReadyState
                     closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.SourceFolder(Me.Resources, False), Me.Resources)

@@ -344,7 +344,7 @@ Friend Class AU3x8309 : Inherits AssignedUnitModel
             If retour.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only a stopped step closes the open files, without saving. Any other state
                 ' that is not ready returns right away.
-                If retour.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If retour.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     'je dois supprimer les documents ouverts sans les sauvegarder 
                     Dim closeRetour As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
                     If closeRetour.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then

@@ -271,7 +271,7 @@ Partial Friend Class AU3x8310
             If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' Only NotReady closes the files in the working folders before returning. Any
                 ' other state is returned without cleanup.
-                If ret.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If ret.ReadyState = ReadyState.EnuReadyState.None Then
                     ret = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
                     If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")

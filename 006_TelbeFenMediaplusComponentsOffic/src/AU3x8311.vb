@@ -222,7 +222,7 @@ Class AU3x8311
 
             enuReadyState = My.Component.TestComplete.CommonTasks(Me.Resources, False)
             If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                If enuReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If enuReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
 
                     ' When the common tasks report NotReady, the working files are closed
                     ' before returning. If that closing fails, its state is returned instead

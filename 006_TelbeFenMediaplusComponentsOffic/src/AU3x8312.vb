@@ -289,7 +289,7 @@ Friend Class AU3x8312
                 ' Only a Fail state triggers closing the files in the working and source
                 ' folders. If that close is itself not OK, its state is returned instead of
                 ' the Fail.
-                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim readyStateLocal = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Resources), Me.Paths(Me.Resources, False), Resources)
                     If Not (readyStateLocal.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                         TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")

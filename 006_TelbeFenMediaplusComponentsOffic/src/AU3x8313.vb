@@ -305,7 +305,7 @@ Friend Class AU3x8313
                 ' For a recoverable error, only the working folders are cleaned up. If that
                 ' works, the original recoverable state is still returned, and the settings
                 ' and pane visibility are not restored.
-                If rsTemp.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If rsTemp.ReadyState = ReadyState.EnuReadyState.None Then
                     ' Lorsque l'erreur est recouvrable (par exemple, aucun document actif), il est possible de poursuivre.
                     Dim resultOfRecoveryFunction As ReadyState
                     resultOfRecoveryFunction = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Resources), Me.Paths(Resources, False), Resources)

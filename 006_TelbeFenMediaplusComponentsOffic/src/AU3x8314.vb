@@ -264,7 +264,7 @@ Friend Class AU3x8314
         ' Only a Warning closes the files in the working folders before returning. If that close
         ' fails, its state replaces the warning. Any other non-Ok state returns without closing
         ' anything.
-        If res.ReadyState = ReadyState.EnuReadyState.Ko Then
+        If res.ReadyState = ReadyState.EnuReadyState.None Then
           Dim resClose As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
           If Not resClose.ReadyState = ReadyState.EnuReadyState.Ok Then
             TraceHelp.FinTrace(MyBase.[GetType]().ToString(), "TestComplete")

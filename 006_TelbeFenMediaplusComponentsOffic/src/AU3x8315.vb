@@ -334,7 +334,7 @@ Friend Class AU3x8315
 				' Only an Unready state triggers closing every file in the working folders
 				' before returning. If that close fails, its state is returned instead. Other
 				' states that are not Ready return without closing anything.
-				If currentState.ReadyState = ReadyState.EnuReadyState.Ko Then
+				If currentState.ReadyState = ReadyState.EnuReadyState.None Then
 					Dim objReadyState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths(Me.Resources, False), Me.Resources)
 					If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
 						TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -311,7 +311,7 @@ Partial Friend Class AU3x8401
             ' On ErrorOccured, the files in the working and source folders are closed first. If
             ' that close fails, its state is returned. Otherwise the check below still returns the
             ' original error.
-            If enuReadyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+            If enuReadyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                 Dim enuCloseState As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFolder(Resources, False), Resources)
                 If enuCloseState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

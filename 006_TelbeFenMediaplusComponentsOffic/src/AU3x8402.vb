@@ -325,7 +325,7 @@ Friend Class AU3x8402
             If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' A No state still closes the files in both working folders before returning. If
                 ' closing fails, its state replaces the original one.
-                If state.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If state.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim closeState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
                     If closeState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")

@@ -296,7 +296,7 @@ Friend Class AU3x8403
             If res.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' Only NotReadyForTest triggers closing the folder files. Other states are
                 ' returned without closing anything.
-                If res.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If res.ReadyState = ReadyState.EnuReadyState.None Then
                     ' Fermeture du ou des fichier(s) dans le dossier de travail
                     Dim resClose As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.SourceFolder(Me.Resources), Me.Resources)
                     ' A failed close replaces the original state in the result.

@@ -308,7 +308,7 @@ Friend Class AU3x8405
 				' On CLOSEALL_DOCUMENT, files in the working and process folders are closed
 				' before returning. If closing fails, its state is returned; otherwise the
 				' original state is. Parameters are not restored on this path.
-				If _ReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+				If _ReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
 					_CloseReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Resources), Me.Paths(Resources, False), Resources)
 					If _CloseReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 						Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")

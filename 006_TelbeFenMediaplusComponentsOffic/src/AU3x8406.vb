@@ -377,7 +377,7 @@ Friend Class AU3x8406
 
                 ' Only ToModify triggers closing the files in the work folders. If that
                 ' closing fails, its state is returned instead of ToModify.
-                If oReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If oReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
 
                     Dim oReadyStateTemp As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
                     If oReadyStateTemp.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then

@@ -335,7 +335,7 @@ Partial Friend Class AU3x8408
         ' Only an Err state still tries to empty the working folders. Its own failure replaces
         ' the result, otherwise the original Err is returned. Other non-Ready states return with
         ' no cleanup or settings restore.
-        If TestComplete.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+        If TestComplete.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
           Dim closeState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders( _
                          Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
           If closeState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then

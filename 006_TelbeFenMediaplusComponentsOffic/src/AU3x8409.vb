@@ -211,7 +211,7 @@ Friend Class AU3x8409
 
             If retVal.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
-                If retVal.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If retVal.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
 
                     ' On a Warning, files still open in the working and output folders are
                     ' closed first. A failure there is returned in place of the Warning. Any

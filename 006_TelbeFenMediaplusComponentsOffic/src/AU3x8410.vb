@@ -279,7 +279,7 @@ Friend Class AU3x8410
 				' When the state is enuIsModified, the files in both folders are closed first.
 				' If that close is not ready, its state replaces the original one. In this
 				' path the saved settings are not restored.
-				If objReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
+				If objReadyState.ReadyState = ReadyState.EnuReadyState.None Then
 
 					'Fermer tous les fichiers classeur i 01 01.doc dans le dossier de travail et trouvé dans le
 					' dossiers de travail "Jalralor_Attente et dans Jalralor_Enregistrer sous Jalralor

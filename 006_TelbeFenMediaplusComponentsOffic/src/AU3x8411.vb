@@ -273,7 +273,7 @@ Friend Class AU3x8411
                 ' In the Init state, files in the working and Coremedia folders are closed
                 ' before returning. If that close fails, its state is returned instead of
                 ' shpState. Any other non-ready state is returned without closing anything.
-                If shpState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If shpState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
 
                     Dim shpCloseState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders( _
                         Me.Paths.WorkingFolder(Resources), _

@@ -255,7 +255,7 @@ Friend Class AU3x8412
                 ' On State_Init_ToBeDone, files open in the working folder and the initial-view
                 ' folder are closed before that state is returned. Any other not-ready state
                 ' returns without closing anything.
-                If Reponse.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If Reponse.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim Reponse1 As Client.Plugin.Base.AssignedUnit.ReadyState
                     'Fermeture des fichiers ouverts
                     Reponse1 = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths(Me.Resources, False), Me.Resources)

@@ -201,7 +201,7 @@ Friend Class AU3x8501
                 ' Files are closed only when the state is Cancel. Any other state that is not
                 ' Finish returns without closing them. If the closing itself does not finish, its
                 ' state is returned in place of Cancel.
-                If readyStateTemp.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If readyStateTemp.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim readyStateTemp2 = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFolder(Resources), Resources)
                     If readyStateTemp2.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

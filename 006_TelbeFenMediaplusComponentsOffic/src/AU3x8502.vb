@@ -390,7 +390,7 @@ Friend Class AU3x8502
                 ' In the Maybe case, files in the working and source folders are closed before
                 ' the Maybe state is returned for display. If closing fails, its own state is
                 ' returned instead.
-                If resultApp.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If resultApp.ReadyState = ReadyState.EnuReadyState.None Then
                     'si le message est de type Maybe, l'utilisateur n'a pas confirmé la modification des paramètres, on force la sauvegarde et on affiche le message
                     Dim closeResult As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.SourceFolder(Me.Resources), Me.Resources)
                     If Not closeResult.ReadyState = ReadyState.EnuReadyState.Ok Then

@@ -335,7 +335,7 @@ Friend Class AU3x8504
             If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only a Failed state closes the files in the working folders before
                 ' returning. Any other non-Ok state returns with files left open.
-                If readyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If readyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     'Fermer tous les fichiers dans les dossiers Utilisateur et Jalralor.
                     '--------------------------------------------------------------
                     Dim readyState2 As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(MyBase.Resources), Me.Paths(Me.Resources, False), Me.Resources)

@@ -269,7 +269,7 @@ Friend Class AU3x8505
             If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On a path error, the files in the working folders are still closed. Even when
                 ' that succeeds, the original non-ready state is returned.
-                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Resources), Me.Paths(Resources, False), Resources)
                     If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -385,7 +385,7 @@ Class AU3x8506
                 ' Only the NeedCorrecting state also closes files left open in the exercise
                 ' folders before returning. Any other non-Initialized state returns straight
                 ' away.
-                If ready.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If ready.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     ' --------------------------------------------------------------
                     ' Maintenant qu'on a fermé le document, on ferme tous les
                     ' documents ouverts dans les dossiers de l'I.FE.

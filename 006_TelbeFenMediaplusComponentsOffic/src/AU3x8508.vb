@@ -391,7 +391,7 @@ Friend Class AU3x8508
             If aReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only NotReady makes this method close the files in the working and training
                 ' folders. Other non-Ok states return without closing anything.
-                If aReturn.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If aReturn.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     ' Erreur sur TUE (on ferme les fichiers)
                     Dim aCloseReturn As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFolder(Resources, False), Resources)
                     ' If closing fails, its result is returned instead of the original error

@@ -361,7 +361,7 @@ Friend Class AU3x8509
             ' Ready. For CloseAllFiles, the files in the working and resource folders are
             ' closed first. A failure there is returned instead of the original state.
             If returnValue.ReadyState <> ReadyState.EnuReadyState.Ok Then
-                If returnValue.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If returnValue.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim closeValue As ReadyState
                     closeValue = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.SourceFolder(Me.Resources), Me.Resources)
 

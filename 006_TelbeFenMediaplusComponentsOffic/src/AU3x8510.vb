@@ -259,7 +259,7 @@ Friend Class AU3x8510
                 ' When a new process was started, the files left open in the working folders
                 ' are closed first. If that closing fails, its result is returned in place of
                 ' the original one.
-                If functionReturnValue.ReadyState = ReadyState.enuReadyState.Ko Then
+                If functionReturnValue.ReadyState = ReadyState.enuReadyState.None Then
                     'Fermeture des documents restants
                     Dim closeReturnValue As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(resources), Paths(resources, False), resources)
                     If closeReturnValue.ReadyState <> ReadyState.enuReadyState.Ok Then

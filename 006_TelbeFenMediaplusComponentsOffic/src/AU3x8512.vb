@@ -422,7 +422,7 @@ End Property
         ' On a fatal state the files in the working and source folders are closed before
         ' leaving. If that cleanup fails, its own state is returned in place of the original
         ' one.
-        If rsReady.ReadyState = ReadyState.EnuReadyState.Ko Then
+        If rsReady.ReadyState = ReadyState.EnuReadyState.None Then
           Dim rsReadyClose As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFolder(Resources), Resources)
           If rsReadyClose.ReadyState <> ReadyState.EnuReadyState.Ok Then
             TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")

@@ -287,7 +287,7 @@ Partial Class AU3x8601
                 ' On OpenedAssignedUnit, files left open in the working and source folders are
                 ' closed before returning. If that closing fails, its state is returned
                 ' instead of the original one.
-                If au.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If au.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     ' The second path is the same folder that PreInit empties.
                     Dim auAnnule As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths(Me.Resources, False), Me.Resources)
                     If auAnnule.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then

@@ -208,7 +208,7 @@ Partial Friend Class AU3x8602
             If testCompleteState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only a Failure closes the files in the working and model folders; any other
                 ' non-Ready state is returned with the files left open.
-                If testCompleteState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If testCompleteState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     ' Fermeture de tous les fichiers qui se trouve dans le répertoire de travail et les répertoires modèles
                     Dim closeAllFilesState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.SourceFolder(Me.Resources, False), Me.Resources)
                     ' If closing fails, the closing state is returned instead of the original

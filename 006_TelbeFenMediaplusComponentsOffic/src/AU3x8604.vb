@@ -296,7 +296,7 @@ Class AU3x8604
                 'Si le fichier source n'est pas fermé, le supprimer pour éviter qu'il ne puisse 
                 ' être ouvert applicativement au redémarrage de l'application. Il est en effet 
                 ' inscrit dans le fichier idfproom.dat
-                If myWorst.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If myWorst.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     ' Closes the files in both working folders, using the same two WorkingFolder
                     ' calls as the normal path further down.
                     Dim closeState As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(resources), Paths.WorkingFolder(resources, False), resources)

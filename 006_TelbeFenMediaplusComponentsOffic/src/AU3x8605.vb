@@ -343,7 +343,7 @@ Partial Class AU3x8605 : Inherits AssignedUnitModel
                 ' state returns at once and leaves the files open.
                 If Not (.ReadyState = ReadyState.EnuReadyState.Ok) Then
                     'En cas d'erreur
-                    If .ReadyState = ReadyState.EnuReadyState.Ko Then
+                    If .ReadyState = ReadyState.EnuReadyState.None Then
                         'Avant de FAIL, Fermer tous les fichiers ouverts
                         With My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(MyClass.Resources), Paths.SourceFolder(MyClass.Resources), MyClass.Resources)
                             'S'il y a une erreur, on la FAIL

@@ -329,7 +329,7 @@ Friend Class AU3x8607
             ' a False state also closes the files in the working folders first. If that closing
             ' fails, its own state is returned instead.
             If currentReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                If currentReadyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If currentReadyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim readyStateCloseAllFile As Base.AssignedUnit.ReadyState
                     readyStateCloseAllFile = cTestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths(Me.Resources, False), Me.Resources)
                     If readyStateCloseAllFile.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then

@@ -298,7 +298,7 @@ Partial Friend Class AU3x8608
                 Select Case oReadyState.ReadyState
                     Case AssignedUnit.ReadyState.EnuReadyState.Ok
                         ' Si le document est ouvert, il suffit de le fermer sans sauvegarder pour ne pas perdre les traces
-                    Case AssignedUnit.ReadyState.EnuReadyState.Ko
+                    Case AssignedUnit.ReadyState.EnuReadyState.None
                         ' Si le document n'est pas ouvert, on ferme tous les fichiers ouverts des dossiers de l'application
                         Dim oCloseReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFolder(Resources, False), Resources)
                         If oCloseReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then

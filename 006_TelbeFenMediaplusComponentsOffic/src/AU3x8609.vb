@@ -507,7 +507,7 @@ Partial Friend Class AU3x8609
 			reponse = My.Component.TestComplete.CommonTasks(resources, False)
 
 			If reponse.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-				If reponse.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+				If reponse.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
 
 					'=========================================
 					'Pour la sauvegarde de la position de la fenêtre (Cf. : Component.Instance.TestComplete)

@@ -358,7 +358,7 @@ Partial Friend Class AU3x8610
             If ReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On IsFinish the working files are still closed before returning. If that
                 ' cleanup fails, its own state is returned instead of IsFinish.
-                If ReadyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If ReadyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim FlagReadyState As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources), Resources)
                     If FlagReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")

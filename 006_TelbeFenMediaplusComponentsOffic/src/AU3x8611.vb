@@ -235,7 +235,7 @@ Friend Class AU3x8611
                 ' Only a NotReady result closes the files in the exercise folders before
                 ' returning. Other non-Ready states return at once. If the closing itself
                 ' fails, its state is returned instead of the original one.
-                If state.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If state.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim closeState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
                     If closeState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")

@@ -358,7 +358,7 @@ Class AU3x8613
             Dim readyState As Implementation.AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Resources:=Me.Resources)
 
             If readyState.ReadyState <> Implementation.AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                If readyState.ReadyState = Implementation.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If readyState.ReadyState = Implementation.AssignedUnit.ReadyState.EnuReadyState.None Then
                     ' When this cleanup fails, its own state is returned in place of the BREAK
                     ' state.
                     Dim errorTestComplete As Implementation.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(sPathWorkingfile:=Me.Paths.WorkingFolder(Me.Resources), sPathTemplateFile:=Me.Paths.SourceFolder(Me.Resources), resources:=Me.Resources)

@@ -240,7 +240,7 @@ Friend Class AU3x8614
 			' closing fails, its result is returned instead of the original one.
 			Dim returnValue As ReadyState = My.Component.TestComplete.CommonTasks(Resources, False)
 			If returnValue.ReadyState <> EnuReadyState.Ok Then
-				If returnValue.ReadyState = EnuReadyState.Ko Then
+				If returnValue.ReadyState = EnuReadyState.None Then
 					Dim closeReturnValue As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
 					If closeReturnValue.ReadyState <> EnuReadyState.Ok Then
 						FinTrace(Me.GetType.ToString, "TestComplete")

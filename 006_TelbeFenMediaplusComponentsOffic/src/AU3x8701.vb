@@ -244,7 +244,7 @@ Friend Class AU3x8701
             If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On Ko, the files are still closed so Word is not left holding them. The original
                 ' state is returned unless that cleanup itself fails.
-                If (oReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko) Then
+                If (oReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None) Then
                     Dim oReadystate2 As AssignedUnit.ReadyState
                     oReadystate2 = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources), Resources)
                     If oReadystate2.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then

@@ -282,7 +282,7 @@ Friend Class AU3x8702
             If state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' Détecte si le dossier temporaire est ouvert dans l'explorer 
-                If state.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If state.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.None Then
 
                     '*** Verifie si des fichiers du repository sont encore ouverts 
                     Dim closeState As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.SourceFolder(Me.Resources, False), Me.Resources)

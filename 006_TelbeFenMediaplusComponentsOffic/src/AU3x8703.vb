@@ -342,7 +342,7 @@ Class AU3x8703
             'Gestion du cas le plus courant
             If (ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 
-                If (ready.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko) Then
+                If (ready.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None) Then
 
                     'Suppression d'un document éventuellement ouvert
                     'Fermeture de tous les fichiers situés dans les sous répertoires de PIO.

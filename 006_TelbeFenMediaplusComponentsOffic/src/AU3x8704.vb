@@ -306,7 +306,7 @@ Friend Class AU3x8704
                 ' A cancel still closes everything in the working and Jalralor folders before
                 ' returning. If that close fails, its state is returned in place of the cancel
                 ' state.
-                If myReadyState.ReadyState = enuReadyState.Ko Then
+                If myReadyState.ReadyState = enuReadyState.None Then
                     ' Paths(Resources, False) is the same folder that PreInit emptied.
                     Dim closeReadyState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
                     If Not (closeReadyState.ReadyState = enuReadyState.Ok) Then

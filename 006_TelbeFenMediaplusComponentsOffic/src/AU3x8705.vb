@@ -373,7 +373,7 @@ Friend Class AU3x8705
             ' instead.
             If oReturnValue.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'fermer tous les fichiers du répertoire de travail si on n'a pas geré le ko précédemment
-                If oReturnValue.ReadyState = Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If oReturnValue.ReadyState = Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim oresultat As Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
                     If oresultat.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Return oresultat

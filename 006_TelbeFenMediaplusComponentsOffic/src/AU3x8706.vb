@@ -373,7 +373,7 @@ Friend Class AU3x8706
 
             ready = My.Component.TestComplete.CommonTasks(Me.Resources, False)
             If ready.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                If ready.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If ready.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     ' On Ko, files in the work folders are closed before returning. If that
                     ' closing itself fails, its state is returned in place of the Ko.
                     Dim readyToBeDeleted As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths(Me.Resources, False), Me.Resources)

@@ -291,7 +291,7 @@ Friend Class AU3x8707
             ' returned without closing anything.
             If returnValue.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'CloseAllFilesInJalralorFolders after an error during the commonTask
-                If returnValue.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If returnValue.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim closeReturnValue As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.WorkingFolder(Resources, False), Resources)
                     If closeReturnValue.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")

@@ -342,7 +342,7 @@ Friend Class AU3x8710
             If Not RetourTestComplete.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Files in the working folders are closed only for ReadyNotComplete; any other
                 ' state returns without closing them.
-                If RetourTestComplete.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If RetourTestComplete.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     ' Fermer tous les fichiers ouverts dans les dossiers de travail
                     Dim rs As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Me.Resources), Paths(Me.Resources, False), Resources)
                     If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then

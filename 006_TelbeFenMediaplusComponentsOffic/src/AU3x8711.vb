@@ -299,7 +299,7 @@ Class AU3x8711
             If resultOfCommonTasks.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' Only a Ko result closes the files left open in the folders. Any other state that
                 ' is not Ok is returned without closing them.
-                If resultOfCommonTasks.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If resultOfCommonTasks.ReadyState = ReadyState.EnuReadyState.None Then
                     'Vérifie que tous les fichiers (excel par ex) sont bien fermés dans Jalralor (pour eviter l'erreur d'écrire sur un fichier ouvert)
                     Dim result As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths(Me.Resources, False), Me.Resources)
                     If result.ReadyState <> ReadyState.EnuReadyState.Ok Then

@@ -292,7 +292,7 @@ Friend Class AU3x8713
                 ' On ResetObjetState the files in the working and processing folders are closed
                 ' first; if that closing is not Ready, its state is returned in place of
                 ' ResetObjetState.
-                If oReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If oReadyState.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim oCloseReadyState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(MyClass.Paths.WorkingFolder(MyClass.Resources), MyClass.Paths(MyClass.Resources, False), MyClass.Resources)
                     If oCloseReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         WordTools.TraceHelp.FinTrace(MyClass.GetType.ToString, "TestComplete")

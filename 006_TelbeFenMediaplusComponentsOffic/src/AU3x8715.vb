@@ -308,7 +308,7 @@ Friend Class AU3x8715
                 ' ---- en cas d'erreur, S'assurer que cette Assigned Unit
                 ' ---- est la seule ouverte dans Word
                 ' ---- car l'erreur ne va peut-être pas se reproduire
-                If lioReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If lioReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim lioCloseReadyState As Client.Plugin.Base.AssignedUnit.ReadyState
                     lioCloseReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.WorkingFolder(Resources, False), Resources)
                     If lioCloseReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then

@@ -329,7 +329,7 @@ Friend Class AU3x8801
                 ' Only a NOK state triggers closing the files in the working folders before
                 ' returning. If that cleanup fails, its response is returned instead of the
                 ' original one.
-                If oReadyStateResponse.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If oReadyStateResponse.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim oReadyStateResponse2 As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
                     If oReadyStateResponse2.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(MyBase.GetType.ToString, "TestComplete")

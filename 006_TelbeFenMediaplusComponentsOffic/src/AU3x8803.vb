@@ -299,7 +299,7 @@ Partial Class AU3x8803
             If rsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 'In case of empty structure : we close all files in jalralor folder
-                If rsResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If rsResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
 
                     ' An empty result still closes whatever is open in both working folders. A
                     ' failed close is returned in place of the empty result.

@@ -370,7 +370,7 @@ Class AU3x8804
             If readystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On Cancel, an attempt is made to close every file in the application folders. A
                 ' failure there is returned in place of the Cancel state.
-                If readystate.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If readystate.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     'L'utilisateur demande au contrôlant de fermer tous les fichiers qui sont dans les répertoires de l'application
                     Dim readystateTemp As AssignedUnit.ReadyState
                     readystateTemp = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)

@@ -275,7 +275,7 @@ Friend Class AU3x8805
 				' Only an aborted test closes the files in the working and templates folders.
 				' If that close fails, its state is returned instead of TestAborted. Other
 				' non-Ready states return without closing files or restoring settings.
-				If oReturnState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+				If oReturnState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
 					Dim result As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFolder(Resources, False), Resources)
 					If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 						TraceHelp.FinTrace(Me.GetType.ToString(), ROUTINE_NAME)

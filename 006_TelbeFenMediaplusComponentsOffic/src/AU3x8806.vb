@@ -292,7 +292,7 @@ Friend Class AU3x8806
             If readyState.ReadyState <> EEMCL1.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only an Error state triggers closing the folder files. Any other non-Ready state
                 ' returns with the files left open.
-                If readyState.ReadyState = EEMCL1.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If readyState.ReadyState = EEMCL1.AssignedUnit.ReadyState.EnuReadyState.None Then
                     '   Fermer tous les fichiers d'Jalralor
                     Dim reaystate1 = TC.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Resources), Me.Paths.SourceFolder(Resources), Me.Resources)
                     ' If closing fails, its state is returned in place of the Error state.

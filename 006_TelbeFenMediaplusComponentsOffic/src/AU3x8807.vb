@@ -279,7 +279,7 @@ Friend Class AU3x8807
 
                 ' Only RSReadyOnError triggers the forced closing. Any other state is returned as
                 ' it is, and none of the restore steps below run in this branch.
-                If objReadyState.ReadyState = ReadyState.enuReadyState.Ko Then
+                If objReadyState.ReadyState = ReadyState.enuReadyState.None Then
                     'S'il existe des instances non desiré , Closse Tout les fichiers dans tout les repetoires de l'UA
                     objReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFolder(Resources), Resources)
                     If objReadyState.ReadyState <> 1 Then

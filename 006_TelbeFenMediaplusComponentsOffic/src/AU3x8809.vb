@@ -359,7 +359,7 @@ Friend Class AU3x8809
                 ' On a fatal error without an abort button, the work folders are closed before
                 ' returning. If closing fails, its state is returned instead of the original
                 ' one.
-                If oReturn.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If oReturn.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim closeReturn As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources), Resources)
                     If closeReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

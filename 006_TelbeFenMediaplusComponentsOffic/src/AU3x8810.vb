@@ -247,7 +247,7 @@ Friend Class AU3x8810
             ' non-Ready state skips restoring the document and user settings.
             If rsTestComplete.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
-                If rsTestComplete.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If rsTestComplete.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim closeFile As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths(Me.Resources, False), Me.Resources)
                     If closeFile.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

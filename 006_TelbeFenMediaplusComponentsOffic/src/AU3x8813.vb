@@ -299,7 +299,7 @@ Friend Class AU3x8813
                 ' A Skip state still closes the files in the other folders, then Skip is
                 ' returned. If that close fails, the close state is returned instead. In both
                 ' cases no settings are restored.
-                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     ' Si ready state est "Skip", cela signifie que l'on est sur le poste de rédaction
                     ' On ferme donc les fichiers d'extension mediaplus contenus dans les sous-dossiers du dossier de base mediaplus, autres que ceux contenus dans le dossier cible
                     Dim closeState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths(Me.Resources, False), Me.Resources)

@@ -281,7 +281,7 @@ Fin:
                 ' On Retry the files are left open so the user can try again. Any other
                 ' failure closes everything in the working folders first. If that close fails,
                 ' its state is returned instead of the original one.
-                If iRet.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If iRet.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     Dim _iret As AssignedUnit.ReadyState
                     _iret = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(resources), Me.Paths(resources), resources)
                     If _iret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then

@@ -229,7 +229,7 @@ Friend Class AU3x8815
                 ' An ePass state still closes the files in both working folders. If that close
                 ' is not ready, its state is returned instead of ePass. Other non-ready states
                 ' return without closing files or restoring settings.
-                If ReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If ReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim state2 As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths(Me.Resources, False), Me.Resources)
                     If state2.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, System.Reflection.MethodInfo.GetCurrentMethod.Name)

@@ -399,7 +399,7 @@ Private Enum enuExceptionNumber As Integer
                 ' Only NotReady triggers closing the files in the working and process folders.
                 ' Other non-Ready states are returned without cleanup. If the close itself is
                 ' not Ready, its state is returned instead of the original one.
-                If ReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If ReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     'Erreur => On ferme les fichiers des répertoires de travail.
                     Dim CloseReadyState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFolder(Resources, False), Resources)
                     If CloseReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then

@@ -200,7 +200,7 @@ Friend Class AU3x8901 : Inherits AssignedUnitModel
                 ' Only a No state triggers closing the files in the working and source folders;
                 ' any other non-Yes state is returned unchanged. If that close does not return
                 ' Yes, its state is returned instead of the original one.
-                If ensReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If ensReadyState.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim ensReadyStateCloseAllFilesInJalralorFolders As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFolder(Resources), Resources)
                     If ensReadyStateCloseAllFilesInJalralorFolders.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -456,7 +456,7 @@ Partial Class AU3x8902
                 ' In the FalseOk case only the folder cleanup runs, and RestoreParamDocument and
                 ' RestoreUserParameters are skipped. The caller gets either the cleanup failure or
                 ' the FalseOk state itself.
-                If lrsReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If lrsReadyState.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim lrsCloseState As ReadyState
 
                     ' Fermer tous fichier ouvert dans les dossiers Jalralor 

@@ -387,7 +387,7 @@ Friend Class AU3x8903
                 ' On ErrorFileOpened, the files in both folders are closed first. If that
                 ' succeeds, the original failing state is still returned, so the rest of
                 ' TestComplete is skipped.
-                If rst.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If rst.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim rstClose As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Me.Resources), Paths.WorkingFolder(Me.Resources, False), Me.Resources)
                     If rstClose.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Call TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")

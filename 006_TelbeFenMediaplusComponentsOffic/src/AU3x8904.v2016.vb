@@ -289,7 +289,7 @@ Friend Class AU3x8904
                 ' On RetryOrContinue, files in the working and source folders are closed
                 ' before the original state is returned. If closing fails, that close state is
                 ' returned instead.
-                If lclsReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If lclsReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim lclsCloseReadyState As AssignedUnit.ReadyState = tcTools.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFolder(Resources), MyBase.Resources)
                     If lclsCloseReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         auTools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

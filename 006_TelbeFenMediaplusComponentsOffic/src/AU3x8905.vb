@@ -315,7 +315,7 @@ Partial Friend Class AU3x8905
         Try
             readystat = My.Component.TestComplete.CommonTasks(Resources, False)
             If readystat.ReadyState <> ReadyState.EnuReadyState.Ok Then
-                If readystat.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If readystat.ReadyState = ReadyState.EnuReadyState.None Then
                     ' Even when the common tasks report the step as already done, files left
                     ' open in the folders are still closed. A failure there is returned
                     ' instead of StateAlreadyDone.

@@ -174,7 +174,7 @@ Partial Friend Class AU3x8906
             ' NoReady the files in the working and resource folders are closed first, and only
             ' a failure of that close replaces the result.
             If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
-                If result.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If result.ReadyState = ReadyState.EnuReadyState.None Then
                     ' fermer tous les fichiers ouverts contenus dans le dossier param SourceFilePath ou Scriptmanager
                     Dim closeResult As ReadyState
                     closeResult = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths(Me.Resources, False), Me.Resources)

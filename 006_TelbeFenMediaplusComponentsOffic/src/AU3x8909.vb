@@ -278,7 +278,7 @@ Friend Class AU3x8909
                 ' Only a Blocking state triggers closing the files in the working and source
                 ' folders. The original state is still returned unless that close itself
                 ' fails.
-                If returnValue.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If returnValue.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     'Fermeture des documents ouverts dans les répertoires Jalralor
                     Dim viewReady As Client.Plugin.Base.AssignedUnit.ReadyState = Com.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.SourceFolder(Me.Resources, False), Me.Resources)
                     If Not viewReady.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then

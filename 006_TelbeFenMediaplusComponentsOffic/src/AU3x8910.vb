@@ -313,7 +313,7 @@ Friend Class AU3x8910
             If enuReadyState.ReadyState <> EeticPluginBase.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On Ko, files in the working folders are still closed before returning. If
                 ' closing fails, that state is returned instead of the Ko.
-                If enuReadyState.ReadyState = EeticPluginBase.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If enuReadyState.ReadyState = EeticPluginBase.AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim enuReadyStateCloseAllFile As EeticPluginBase.AssignedUnit.ReadyState
 
                     enuReadyStateCloseAllFile = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths(Me.Resources, False), Me.Resources)

@@ -305,7 +305,7 @@ Friend Class AU3x8911
 
             lerdState = My.Component.TestComplete.CommonTasks(Me.Resources, False)
             If lerdState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                If lerdState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If lerdState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     ' A Warning from the common tasks still closes the files in the working
                     ' folders before returning. If closing fails, that state is returned
                     ' instead of the warning.

@@ -225,7 +225,7 @@ Friend Class AU3x8912
 			If intResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				' In the LoadDocument case, the exercise files are closed first. A non-Ready
 				' result from that close is returned in place of LoadDocument.
-				If intResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+				If intResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
 					Dim IntResultConversion As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
 					If IntResultConversion.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 						TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")

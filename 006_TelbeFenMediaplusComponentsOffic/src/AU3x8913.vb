@@ -392,7 +392,7 @@ Partial Friend Class AU3x8913
                 ' On ReadyNo, the files in the working folders are still closed. If closing
                 ' fails, its state replaces ReadyNo; otherwise the original not-ready state is
                 ' returned.
-                If TestComplete.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If TestComplete.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
 
                     Dim closeState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
 

@@ -343,7 +343,7 @@ Friend Class AU3x8914
 
             If Not Result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Si toujours avec le bug de l'erreur modale sur initComplete (1 CROC vue avec une erreur modale et l'UH affichée ouverte)
-                If Result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If Result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     ' Cleanup after a Ko state. If the cleanup itself fails, its state is
                     ' returned; otherwise the original Ko state is still returned below.
                     Dim found As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths(Me.Resources, False), Me.Resources)

@@ -302,7 +302,7 @@ Friend Class AU3x8915
                 ' NeedClose first tries to close the files in both folders. Even when that
                 ' succeeds, the original NeedClose state is returned, so restoring parameters and
                 ' the interval is skipped.
-                If readyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If readyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.None Then
 
 
                     Dim closeReadyState As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources),

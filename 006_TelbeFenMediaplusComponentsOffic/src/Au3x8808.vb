@@ -331,7 +331,7 @@ Partial Friend Class AU3x8808
             If myReadyState.ReadyState <> Ressources.ReadyState.EnuReadyState.Ok Then
                 'où : -ni le document cache-a été modifié
                 '     -l'un des deux était introuvable,
-                If myReadyState.ReadyState = Ressources.ReadyState.EnuReadyState.Ko Then
+                If myReadyState.ReadyState = Ressources.ReadyState.EnuReadyState.None Then
                     'Etape 1.5 : fermer le document cache SANS sauvegarde
 
                     Dim myCloseState As Ressources.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths(Me.Resources), Me.Resources)

@@ -254,7 +254,7 @@ Friend Class AU3x6101
             ' setting.
             Dim myReadyState2 As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Resources, True)
             If myReadyState2.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                If myReadyState2.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If myReadyState2.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim myReadyState3 As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Me.Paths(Resources), Resources)
                     If myReadyState3.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")

@@ -317,7 +317,7 @@ Friend Class AU3x6205
             Else
                 ' Only a Failure state still closes the files in the working folders. Any
                 ' other non-Success state returns without closing anything.
-                If tmpReadyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If tmpReadyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim closeReadyState As Base.AssignedUnit.ReadyState
 
                     closeReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Resources), Me.Paths(Resources), Resources)

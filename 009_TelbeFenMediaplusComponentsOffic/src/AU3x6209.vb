@@ -234,7 +234,7 @@ Class AU3x6209
                    ' An empty result still closes the files in the working folders before
                    ' returning, so nothing stays open; any other state that is not ready is
                    ' returned with the files left as they are.
-                   If readystate.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                   If readystate.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
 
                        Dim closeState As AssignedUnit.ReadyState
                        closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Me.Resources, False), Me.Resources)

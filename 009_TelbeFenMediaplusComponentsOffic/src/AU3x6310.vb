@@ -363,7 +363,7 @@ Friend Class AU3x6310
             If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' Only NotReady triggers closing the files in the working folders before
                 ' returning; other states are returned directly.
-                If state.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If state.ReadyState = ReadyState.EnuReadyState.None Then
                     closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
                     If closeState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -281,7 +281,7 @@ Class AU3x6408
         ' On a silent error, the files in the working folders are still closed before the
         ' original state is returned. If closing them fails, that failure state is returned
         ' instead.
-        If vReadyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+        If vReadyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.None Then
           Dim vCloseReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources), Resources)
           If vCloseReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -247,7 +247,7 @@ Friend Class AU3x6510
             oReadyState = My.Component.TestComplete.CommonTasks(Resources, False)
             If oReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' ferme les fichiers ouverts dans les dossiers Jalralor
-                If oReadyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If oReadyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     ' This cleanup runs only on EndWithError; other states that are not Ok return
                     ' without closing files. If the cleanup itself fails, its state is returned in
                     ' place of the original one.

@@ -421,7 +421,7 @@ Friend Class AU3x6512
             ' Lecture du ReadyState
             If Not taskResult.ReadyState = ReadyState.EnuReadyState.Ok Then
                 ' Si le fichier est présent et ouvert, le fermer
-                If taskResult.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If taskResult.ReadyState = ReadyState.EnuReadyState.None Then
                     ' Fermer les fichiers Office ouverts dans les répertoires Jalralor et AU
                     Dim iResult As ReadyState
 

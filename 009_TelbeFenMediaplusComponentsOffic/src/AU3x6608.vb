@@ -275,7 +275,7 @@ Friend Class AU3x6608
             ' folders. If that closing fails, its state is returned instead of the original
             ' one.
             If oState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                If oState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If oState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim oRes As AssignedUnit.ReadyState
                     oRes = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFolder(Resources), Resources)
                     If oRes.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then

@@ -312,7 +312,7 @@ Partial Class AU3x6609
             'common tasks
             Dim rsTemp As ReadyState = My.Component.TestComplete.CommonTasks(Me.Resources, False)
             If Not rsTemp.ReadyState = ReadyState.EnuReadyState.Ok Then
-                If (rsTemp.ReadyState = ReadyState.EnuReadyState.Ko) Then
+                If (rsTemp.ReadyState = ReadyState.EnuReadyState.None) Then
                     ' If closing fails here, its own state is returned in place of the Stop
                     ' state.
                     Dim temp As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths(Me.Resources, False), Me.Resources)

@@ -471,7 +471,7 @@ Friend Class AU3x6701
                 ' closed. A failed close result takes precedence; otherwise the original Wait
                 ' is returned. Any other non-Ready state is returned with no cleanup and no
                 ' parameter restore.
-                If ret.ReadyState = Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If ret.ReadyState = Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
 
                     ' fermer tout les fichier avant de quiter l'UT 
                     'The following steps will try to close all opened files 

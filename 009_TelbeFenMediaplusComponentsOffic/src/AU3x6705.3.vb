@@ -27,7 +27,7 @@ Partial Class AU3x6705 : Inherits AssignedUnitModel
             ' other non-Ok state leaves everything open and skips the restores below.
             returnedState = My.Component.TestComplete.CommonTasks(Resources, False)
             If returnedState.ReadyState <> ReadyState.EnuReadyState.Ok Then
-                If returnedState.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If returnedState.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim closeState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
                     If closeState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Return closeState

@@ -348,7 +348,7 @@ Friend Class AU3x6713
             If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' On controle que le testComplete ne soit pas appelé par le gestionnaire d'erreur.
-                If state.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If state.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
 
                     ' Only a BadResult first closes every file in the working folders. Any other
                     ' non-Ready state is returned without closing anything.

@@ -365,7 +365,7 @@ Friend Class AU3x6809
 			If rsReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				' On NotReady the Jalralor folders are still emptied of open files. If that also
 				' fails, its state is returned in place of the common-task state.
-				If rsReturn.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+				If rsReturn.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
 					Dim cls = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFolder(Resources), Resources)
 					If cls.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 						TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -339,7 +339,7 @@ Friend Class AU3x6811
             If (resultTestComplete.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 ' Only a Back choice closes the files in the working folders before returning. Any
                 ' other non-Ok state returns with the files left as they are.
-                If (resultTestComplete.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko) Then
+                If (resultTestComplete.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None) Then
                     Dim result As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
                     If (result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                         TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")

@@ -556,7 +556,7 @@ Friend Class AU3x6817
                 ' Only an UnReady state leads to closing the files in the working and source
                 ' folders first. If that close fails, its own state is returned instead of the
                 ' original one. Other non-Ready states are returned without closing anything.
-                If functionReturnValue.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If functionReturnValue.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
 
                     Dim closeReturnValue As AssignedUnit.ReadyState = _
                         My.Component.TestComplete.CloseAllFilesInJalralorFolders( _

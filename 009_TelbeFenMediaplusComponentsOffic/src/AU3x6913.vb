@@ -324,7 +324,7 @@ Partial Class AU3x6913
                 ' On a user stop the exercise files are still closed. If that closing fails,
                 ' its state is returned in place of User_Stop. Any other non-Ready state
                 ' returns without closing anything.
-                If oReadyStateResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If oReadyStateResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim oReadyStateResultClose As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths(Me.Resources, False), Me.Resources)
                     If oReadyStateResultClose.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

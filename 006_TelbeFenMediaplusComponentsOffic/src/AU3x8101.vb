@@ -175,7 +175,7 @@ Friend Class AU3x8101 : Inherits AssignedUnitModel
 
             ' Attaches to an already running Word. If none is found, Application stays Nothing and
             ' the common pre-test tasks are skipped, but the process is still activated.
-            My.Component.ApplicationManager.Application = My.Component.ApplicationManager.getActiveObject("Microsoft.Office.Interop.Word.Application")
+            My.Component.ApplicationManager.Application = My.Component.ApplicationManager.getActiveObject("Word.Application")
 
             If Not My.Component.ApplicationManager.Application Is Nothing Then
                 ReadyState = My.Component.PreTest.CommonTasks(Resources, True)
@@ -238,7 +238,7 @@ Friend Class AU3x8101 : Inherits AssignedUnitModel
 
             ' Reattaches when Application was never set or was cleared.
             If My.Component.ApplicationManager.Application Is Nothing Then
-                My.Component.ApplicationManager.Application = My.Component.ApplicationManager.getActiveObject("Microsoft.Office.Interop.Word.Application")
+                My.Component.ApplicationManager.Application = My.Component.ApplicationManager.getActiveObject("Word.Application")
             End If
 
             ' Without an automation object, every WINWORD process is closed through the shell.

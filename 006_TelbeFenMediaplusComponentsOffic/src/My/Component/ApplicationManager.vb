@@ -156,7 +156,7 @@ Namespace My.Component
 
             ' Word registers its running object only some time after start.
             For p As Integer = 1 To 30
-                wordApp = CType(getActiveObject("Microsoft.Office.Interop.Word.Application"), Microsoft.Office.Interop.Word.Application)
+                wordApp = CType(getActiveObject("Word.Application"), Microsoft.Office.Interop.Word.Application)
                 If wordApp IsNot Nothing Then
                     Exit For
                 End If

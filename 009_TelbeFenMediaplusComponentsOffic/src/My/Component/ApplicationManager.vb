@@ -156,7 +156,7 @@ Namespace My.Component
 
             ' Word registers its running object only some time after start.
             For p As Integer = 1 To 30
-                wordApp = CType(getActiveObject("Microsoft.Office.Interop.Word.Application"), Microsoft.Office.Interop.Word.Application)
+                wordApp = CType(getActiveObject("Word.Application"), Microsoft.Office.Interop.Word.Application)
                 If wordApp IsNot Nothing Then
                     Exit For
                 End If
@@ -369,16 +369,6 @@ Namespace My.Component
             End Try
             TraceHelp.FinTrace("ApplicationManager", "HideApplication")
         End Sub
-
-        ''' <summary>
-        ''' Position de la langue de l'interface de Word dans les listes de CommonResources
-        ''' (fr;en;nl;es;de), 1 (anglais) pour une autre langue.
-        ''' </summary>
-        Friend Shared Function GetUILanguage() As Integer
-            Dim languages As Integer() = {1036, 1033, 1043, 3082, 1031}
-            Dim position As Integer = Array.IndexOf(languages, wordApp.LanguageSettings.LanguageID(Microsoft.Office.Core.MsoAppLanguageID.msoLanguageIDUI))
-            Return If(position < 0, 1, position)
-        End Function
 
         ''' <summary>
         ''' Force la langue du thread à 'en-US' : Word gère lui-même le multi langues.

@@ -21,8 +21,6 @@ Namespace My.Component
 
             Init_SaveParamDocument_Error = 74522420
 
-            Init_CreateBackupGalleries_Error = 74522421
-
             Init_ManageInitialView_Error = 74522422
         End Enum
 
@@ -137,66 +135,6 @@ Namespace My.Component
             End Try
 
             TraceHelp.FinTrace("Init", "SaveParamDocument")
-
-        End Sub
-
-        ''' <summary>
-        ''' create galleries backup
-        ''' </summary>
-        ''' <remarks>
-        ''' </remarks>
-        ''' <history>
-        ''' 07/04/2014     Creation
-        ''' </history>
-        Friend Shared Sub CreateBackupGalleries(ByVal resources As AssignedUnit.ResourceManager, ByVal oPath As Paths)
-
-            Dim FileToCopy As String = ""
-            Dim FileBackUpCopied As String = ""
-            Dim BackupGalleriesFolder As String = ""
-
-            TraceHelp.DebutTrace("Init", "CreateBackupGalleries")
-
-            ' A missing gallery file is skipped silently. An existing backup is overwritten by the
-            ' copy. Source and backup use the same file name in different folders.
-            Try
-
-                'nom du fichier de l'source de la gallerie
-                FileToCopy = oPath.FullGalleriesFolder(resources, False) & "\" & resources.GetStringValue("Galleries_File")
-                'nom du fichier de backup de la gallerie
-                FileBackUpCopied = oPath.FullGalleriesFolder(resources, True) & "\" & resources.GetStringValue("Galleries_File")
-                'ohn recherche le dossier de backup de la gallerie
-                BackupGalleriesFolder = oPath.FullGalleriesFolder(resources, True)
-                'on verifie si le dosier n'existe pas
-                If Not Directory.Exists(BackupGalleriesFolder) Then
-                    'création du dossier
-                    Directory.CreateDirectory(BackupGalleriesFolder)
-                End If
-                'on verifie si le fichier à copier existe
-                If File.Exists(FileToCopy) Then
-                    'on copie le fichier
-                    File.Copy(FileToCopy, FileBackUpCopied, True)
-                End If
-
-            Catch ex As WindowsApplicationException
-
-                TraceHelp.FinTrace("Init", "CreateBackupGalleries")
-
-                Throw
-
-            Catch ex As Exception
-
-                Dim CommoneExceptionOfWord As New WindowsApplicationException(("Une erreur est survenue durant l'appel de la fonction de création de backups pour les galleries"), ex)
-
-                Trace.TraceError("Error : " & CommoneExceptionOfWord.ToString())
-                CommoneExceptionOfWord.ErrorNumber = enuExceptionNumber.Init_CreateBackupGalleries_Error
-
-                TraceHelp.FinTrace("Init", "CreateBackupGalleries")
-
-                Throw CommoneExceptionOfWord
-
-            End Try
-
-            TraceHelp.FinTrace("Init", "CreateBackupGalleries")
 
         End Sub
 

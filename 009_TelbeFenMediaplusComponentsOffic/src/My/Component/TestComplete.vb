@@ -9,7 +9,6 @@ Namespace My.Component
     ''' Shared steps run around an exercise. Each method traces its start and end with TraceHelp. A
     ''' WindowsApplicationException from a nested call is rethrown unchanged, so its own ErrorNumber
     ''' survives. Any other exception is wrapped with this method's number from enuExceptionNumber.
-    ''' CloseExplorerWindow is the only exception to this rule.
     ''' </summary>
     Friend NotInheritable Class TestComplete
 
@@ -56,23 +55,9 @@ Namespace My.Component
             TestComplete_CloseAllFilesInJalralorFolders_Error = &H4711F56
 
             ''' <summary>
-            ''' Erreur lors du RestoreGallery du TestComplete
-            ''' </summary>
-            TestComplete_RestoreGallery_Error = &H4711F57
-
-            ''' <summary>
-            ''' Erreur lors du CloseAllFilesWithName du TestComplete
-            ''' </summary>
-            TestComplete_CloseAllFilesWithName_Error = &H4711F58
-
-            ''' <summary>
             ''' Erreur lors de la finalisation du testcomplete d'une question
             ''' </summary>
             TestComplete_FinalTasks_Error = &H4711F59
-            ''' <summary>
-            ''' Erreur dans la fonction CloseExplorerWindow du TestComplete
-            ''' </summary>
-            TestComplete_CloseExplorerWindow_Error = &H4711F5F
         End Enum
 #End Region
 
@@ -307,39 +292,6 @@ Namespace My.Component
         End Sub
 #End Region
 
-#Region "CloseAllFilesWithName"
-
-        ''' <summary>
-        ''' Ferme sans enregistrer tout document ouvert dont le nom, sans son extension, est celui de
-        ''' nameFile sans son extension (casse ignorée).
-        ''' </summary>
-        Friend Shared Sub CloseAllFilesWithName(ByVal nameFile As String)
-            TraceHelp.DebutTrace("TestComplete", "CloseAllFilesWithName")
-            Try
-                Dim fileName As String = System.IO.Path.GetFileNameWithoutExtension(nameFile).ToLower
-                ' Du dernier au premier : fermer un document décale les index de ceux qui le suivent.
-                For i As Integer = ApplicationManager.Application.Documents.Count To 1 Step -1
-                    If System.IO.Path.GetFileNameWithoutExtension(ApplicationManager.Application.Documents(i).Name).ToLower = fileName Then
-                        ApplicationManager.Application.Documents(i).Close(False)
-                    End If
-                Next
-
-            Catch ex As TelbeFen.Common.Exceptions.WindowsApplicationException
-                TraceHelp.FinTrace("TestComplete", "CloseAllFilesWithName")
-                Throw
-
-            Catch ex As Exception
-                Dim oEx = New WindowsApplicationException("Une erreur est survenue durant la fermeture des documents de ce nom", ex)
-                Trace.TraceError("Error : " & oEx.ToString)
-                oEx.ErrorNumber = enuExceptionNumber.TestComplete_CloseAllFilesWithName_Error
-                TraceHelp.FinTrace("TestComplete", "CloseAllFilesWithName")
-                Throw oEx
-            End Try
-
-            TraceHelp.FinTrace("TestComplete", "CloseAllFilesWithName")
-        End Sub
-#End Region
-
 #Region "CloseOtherFiles"
 
         Friend Shared Function CloseOtherFiles(ByVal resources As Client.Plugin.Base.V1.ResourceManager) As ReadyState
@@ -502,46 +454,6 @@ Namespace My.Component
 
 #End Region
 
-#Region "RestoreGallery"
-
-        Friend Shared Sub RestoreGallery(ByVal resources As Client.Plugin.Base.V1.AssignedUnit.ResourceManager, ByVal oPath As Paths)
-            Dim Tmp As String = ""
-            Dim TmpJalralor As String = ""
-            TraceHelp.DebutTrace("TestComplete", "RestoreGallery")
-            Try
-                ' The user gallery file is built from FullGalleriesFolder(resources), and the
-                ' reference copy from FullGalleriesFolder(resources, True), both using the
-                ' Galleries_File name.
-                Tmp = oPath.FullGalleriesFolder(resources) & "\" & resources.GetStringValue("Galleries_File")
-                TmpJalralor = oPath.FullGalleriesFolder(resources, True) & "\" & resources.GetStringValue("Galleries_File")
-
-                'Si les fichiers existent, on les redéplace
-                If System.IO.File.Exists(Tmp) And System.IO.File.Exists(TmpJalralor) Then
-                    ' Overwrites the user's gallery with the reference copy.
-                    System.IO.File.Copy(TmpJalralor, Tmp, True)
-                    ' File.Delete does not fail when the ".bak" file is absent. Its folder exists
-                    ' here because the gallery file next to it exists.
-                    System.IO.File.Delete(Tmp & ".bak")
-                End If
-
-            Catch ex As TelbeFen.Common.Exceptions.WindowsApplicationException
-                TraceHelp.FinTrace("TestComplete", "RestoreGallery")
-                Throw
-
-            Catch ex As Exception
-                Dim oEx = New WindowsApplicationException("Une erreur est survenue durant le replacement du fichier de gallerie", ex)
-                Trace.TraceError("Error : " & oEx.ToString)
-                oEx.ErrorNumber = enuExceptionNumber.TestComplete_RestoreGallery_Error
-                TraceHelp.FinTrace("TestComplete", "RestoreGallery")
-                Throw oEx
-            End Try
-
-            TraceHelp.FinTrace("TestComplete", "RestoreGallery")
-
-        End Sub
-
-#End Region
-
 #Region "FinalTasks"
 
         Friend Shared Function FinalTasks(ByVal resources As Client.Plugin.Base.V1.AssignedUnit.ResourceManager) As ReadyState
@@ -567,41 +479,6 @@ Namespace My.Component
 
         End Function
 #End Region
-
-#Region "CloseExplorerWindow"
-        ''' <summary>
-        ''' Ferme tous les fichiers ouverts par l'explorateur
-        ''' </summary>
-        ''' <param name="resources">ressource de l'au</param>
-        Friend Shared Sub CloseExplorerWindow(ByVal resources As Client.Plugin.Base.V1.ResourceManager)
-            TraceHelp.DebutTrace("TestComplete", "CloseExplorerWindow")
-            Dim windows As SHDocVw.ShellWindows
-            Try
-                windows = New SHDocVw.ShellWindows
-                ' ShellWindows returns Internet Explorer windows as well as File Explorer windows.
-                ' The file name of the host executable keeps only File Explorer windows.
-                For Each browser As SHDocVw.InternetExplorer In windows
-                    ' LocationURL is percent-encoded, for example "%20" for a space, so it is
-                    ' decoded before matching. The match is a case-insensitive substring test on
-                    ' the folder name from the base resources. Any window whose location merely
-                    ' contains that text is closed too.
-                    If System.IO.Path.GetFileNameWithoutExtension(browser.FullName).ToLower = "explorer" AndAlso System.Web.HttpUtility.UrlDecode(browser.LocationURL, System.Text.Encoding.Default).ToLower.Contains(resources.GetBaseStringValue("JalralorExercise_Folder").ToLower) Then
-                        browser.Quit()
-                    End If
-                Next
-            Catch ex As TelbeFen.Common.Exceptions.WindowsApplicationException
-                TraceHelp.FinTrace("TestComplete", "CloseExplorerWindow")
-                Throw
-            Catch ex As Exception
-                Dim oEx = New WindowsApplicationException("Une erreur est survenue dans la fonction CloseExplorerWindow du TestComplete", ex)
-                oEx.ErrorNumber = enuExceptionNumber.TestComplete_CloseExplorerWindow_Error
-                TraceHelp.FinTrace("TestComplete", "CloseExplorerWindow")
-                Trace.TraceWarning("Error : " & oEx.ToString)
-            End Try
-        End Sub
-
-#End Region
-
 #End Region
 
 #End Region

@@ -53,23 +53,6 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2013.Word.Component
             End Get
         End Property
 
-        ''' <summary>Dossier des jeux de styles rapides d'Office (QuickStyles sous les modèles Office).</summary>
-        Public ReadOnly Property FullQuickStylesPath(ByVal resource As Base.V1.ResourceManager) As String
-            Get
-                Return Path.Combine(OfficeTemplatesFolder, "QuickStyles")
-            End Get
-        End Property
-
-        ''' <summary>
-        ''' Dossier des galeries (Document Building Blocks\&lt;langue&gt;\15) ; backup : sa copie de sauvegarde.
-        ''' </summary>
-        Public ReadOnly Property FullGalleriesFolder(ByVal resource As Base.V1.ResourceManager, Optional ByVal backup As Boolean = False) As String
-            Get
-                Dim language As String = System.Globalization.CultureInfo.CurrentUICulture.LCID.ToString()
-                Return BackupOf(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "Microsoft", "Document Building Blocks", language, "15"), backup)
-            End Get
-        End Property
-
         ''' <summary>
         ''' Dossier des modèles Office : UserTemplates, sinon Templates sous AppData\Microsoft
         ''' (Common\General, écrit par Office à son premier lancement).

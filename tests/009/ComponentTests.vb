@@ -9,7 +9,7 @@ Public Class ComponentTests
         run.SetAUStrings("AU3x6705", "File_SourceName_1", "Envelope.docx", "File_DestinationName_1", "Envelope.docx",
                          "Var_EnvelopeEmptyLine", "False", "Var_EnvelopeName", "Ann Lee", "Var_EnvelopeAddress", "1 High Street",
                          "Var_EnvelopeTown", "Leeds", "Var_EnvelopeUser", "JALRALOR", "Var_EnvelopeSize", "DL",
-                         "Html_Response_B", "Type the recipient's address")
+                         "Html_Response_A", "Add the envelope")
         Return run.Start(WordRun.Component, {"3x6705"}, "UseWait", "False")
     End Function
 
@@ -18,16 +18,15 @@ Public Class ComponentTests
         Using run As New WordRun()
             Dim manager = StartEnvelope(run)
             Assert.Contains("AU 3x6705 InitComplete: Ok", run.Output.ToString())
-            ' The envelope is still blank: the AU fails.
+            ' No envelope in the document yet: the AU fails.
             manager.TestCurrentAU()
             Assert.Equal(0, run.LastResult.Score)
-            Assert.Equal("Type the recipient's address", run.LastResult.Message)
+            Assert.Equal("Add the envelope", run.LastResult.Message)
         End Using
         Using run As New WordRun()
             Dim manager = StartEnvelope(run)
             With run.Word.ActiveDocument.Envelope
-                .Address.Text = "Ann Lee" & vbCr & "1 High Street" & vbCr & "Leeds"
-                .ReturnAddress.Text = "JALRALOR"
+                .Insert(Address:="Ann Lee" & vbCr & "1 High Street" & vbCr & "Leeds", ReturnAddress:="JALRALOR")
                 .DefaultSize = "DL"
             End With
             manager.TestCurrentAU()

@@ -103,7 +103,6 @@ Namespace Global.Microsoft.Office.Interop.Word
         End Sub
         Public Property Visible As Boolean
         Public Property ScreenUpdating As Boolean = True
-        Public Property DisplayAlerts As Integer
         Public Property WindowState As WdWindowState = WdWindowState.wdWindowStateNormal
         Public Property UserName As String = ""
         Public Property UserInitials As String = ""
@@ -336,7 +335,6 @@ Namespace Global.Microsoft.Office.Interop.Word
         Public Property CheckGrammarAsYouType As Boolean = True
         Public Property MeasurementUnit As WdMeasurementUnits = WdMeasurementUnits.wdCentimeters
         Public Property ReplaceSelection As Boolean = True
-        Public Property AutoFormatAsYouTypeReplaceQuotes As Boolean = True
     End Class
 
     Public Class MailingLabel
@@ -501,7 +499,6 @@ Namespace Global.Microsoft.Office.Interop.Word
         Public Property Percentage As Integer = 100
         Public Property PageFit As WdPageFit = WdPageFit.wdPageFitNone
         Public Property PageColumns As Integer = 1
-        Public Property PageRows As Integer = 1
     End Class
 
 End Namespace

@@ -209,11 +209,6 @@ Namespace Global.Microsoft.Office.Interop.Word
 
     Public Class InlineShapes
         Inherits StandInCollection(Of InlineShape)
-        Public Function AddPicture(ByVal FileName As String, Optional ByRef LinkToFile As Object = Nothing, Optional ByRef SaveWithDocument As Object = Nothing, Optional ByRef Range As Object = Nothing) As InlineShape
-            Dim shape As New InlineShape
-            List.Add(shape)
-            Return shape
-        End Function
     End Class
 
     Public Class PictureFormat
@@ -468,29 +463,16 @@ Namespace Global.Microsoft.Office.Interop.Word
         End Sub
     End Class
 
-    ''' <summary>A tracked change: its author, date and text; accepted or rejected, it leaves the document's list.</summary>
+    ''' <summary>A tracked change: its author, date and text.</summary>
     Public Class Revision
-        Friend Owner As Revisions
         Public Property Author As String = ""
         Public Property [Date] As DateTime = DateTime.Now
         Public Property Type As Integer = 1
         Public Property Range As Range
-        Public Sub Accept()
-            If Owner IsNot Nothing Then Owner.List.Remove(Me)
-        End Sub
-        Public Sub Reject()
-            If Owner IsNot Nothing Then Owner.List.Remove(Me)
-        End Sub
     End Class
 
     Public Class Revisions
         Inherits StandInCollection(Of Revision)
-        Public Sub AcceptAll()
-            List.Clear()
-        End Sub
-        Public Sub RejectAll()
-            List.Clear()
-        End Sub
     End Class
 
     Public Class Comment

@@ -95,10 +95,28 @@ Namespace Global.Microsoft.Office.Interop.Word
                 Return WdDocumentType.wdTypeDocument
             End Get
         End Property
+        ''' <summary>Undoes the last text changes (Times of them, one when left out): their paragraphs and bookmarks come back.</summary>
         Public Function Undo(Optional ByRef Times As Object = Nothing) As Boolean
-            Return False
+            Dim count As Integer = If(Given(Times), CInt(Times), 1)
+            If UndoList.Count = 0 OrElse count < 1 Then Return False
+            For i As Integer = 1 To Math.Min(count, UndoList.Count)
+                Dim last As TextState = UndoList(UndoList.Count - 1)
+                UndoList.RemoveAt(UndoList.Count - 1)
+                ParagraphList.Clear()
+                For Each pair As KeyValuePair(Of Paragraph, String) In last.Paragraphs
+                    pair.Key.pioText = pair.Value
+                    ParagraphList.Add(pair.Key)
+                Next
+                For Each pair As KeyValuePair(Of Bookmark, Integer()) In last.Bookmarks
+                    pair.Key.pioStart = pair.Value(0)
+                    pair.Key.pioEnd = pair.Value(1)
+                Next
+            Next
+            Saved = False
+            Return True
         End Function
         Public Sub UndoClear()
+            UndoList.Clear()
         End Sub
         Public Sub SelectAllEditableRanges(Optional ByRef EditorID As Object = Nothing)
         End Sub
@@ -153,6 +171,13 @@ Namespace Global.Microsoft.Office.Interop.Word
         End Sub
 
 #Region "Text"
+        ''' <summary>The paragraphs (with their text) and bookmark positions before a text change, for Undo.</summary>
+        Friend Class TextState
+            Public Paragraphs As List(Of KeyValuePair(Of Paragraph, String))
+            Public Bookmarks As List(Of KeyValuePair(Of Bookmark, Integer()))
+        End Class
+        Friend ReadOnly UndoList As New List(Of TextState)
+
         ''' <summary>The document's text: each paragraph's text ended by a carriage return.</summary>
         Friend ReadOnly Property Text As String
             Get
@@ -185,6 +210,8 @@ Namespace Global.Microsoft.Office.Interop.Word
 
         ''' <summary>Replaces [start, end) with text; new paragraphs take the format of the one they split.</summary>
         Friend Sub ReplaceText(ByVal start As Integer, ByVal [end] As Integer, ByVal newText As String)
+            UndoList.Add(New TextState With {.Paragraphs = ParagraphList.Select(Function(p) New KeyValuePair(Of Paragraph, String)(p, p.pioText)).ToList(),
+                                             .Bookmarks = BookmarkList.Select(Function(b) New KeyValuePair(Of Bookmark, Integer())(b, {b.pioStart, b.pioEnd})).ToList()})
             Dim full As String = Text
             start = Math.Max(0, Math.Min(start, full.Length - 1))
             [end] = Math.Max(start, Math.Min([end], full.Length - 1))
@@ -285,15 +312,6 @@ Namespace Global.Microsoft.Office.Interop.Word
             pioFullName = file
         End Sub
 
-        Public Sub SaveAs2(Optional ByRef FileName As Object = Nothing, Optional ByRef FileFormat As Object = Nothing, Optional ByRef LockComments As Object = Nothing,
-                           Optional ByRef Password As Object = Nothing, Optional ByRef AddToRecentFiles As Object = Nothing, Optional ByRef WritePassword As Object = Nothing,
-                           Optional ByRef ReadOnlyRecommended As Object = Nothing, Optional ByRef EmbedTrueTypeFonts As Object = Nothing, Optional ByRef SaveNativePictureFormat As Object = Nothing,
-                           Optional ByRef SaveFormsData As Object = Nothing, Optional ByRef SaveAsAOCELetter As Object = Nothing, Optional ByRef Encoding As Object = Nothing,
-                           Optional ByRef InsertLineBreaks As Object = Nothing, Optional ByRef AllowSubstitutions As Object = Nothing, Optional ByRef LineEnding As Object = Nothing,
-                           Optional ByRef AddBiDiMarks As Object = Nothing, Optional ByRef CompatibilityMode As Object = Nothing)
-            SaveAs(FileName)
-        End Sub
-
         ''' <summary>Closes the document, saved first when SaveChanges says so.</summary>
         Public Sub Close(Optional ByRef SaveChanges As Object = Nothing, Optional ByRef OriginalFormat As Object = Nothing, Optional ByRef RouteDocument As Object = Nothing)
             If Given(SaveChanges) AndAlso CInt(SaveChanges) = WdSaveOptions.wdSaveChanges AndAlso pioFullName IsNot Nothing Then Save()
@@ -386,7 +404,7 @@ Namespace Global.Microsoft.Office.Interop.Word
             Next
             For Each element As XElement In root.Elements("Revision")
                 Dim r As New Revision With {.Author = element.@Author, .Date = DateTime.Parse(element.@Date, Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.RoundtripKind),
-                                            .Type = CInt(element.@Type), .Range = New TextOnlyRange With {.Text = element.Value}, .Owner = Revisions}
+                                            .Type = CInt(element.@Type), .Range = New TextOnlyRange With {.Text = element.Value}}
                 Revisions.List.Add(r)
             Next
             Saved = True
@@ -439,10 +457,31 @@ Namespace Global.Microsoft.Office.Interop.Word
         End Property
     End Class
 
+    ''' <summary>The document's envelope: its addresses exist once an envelope is inserted (Word's error 5852 before).</summary>
     Public Class Envelope
         Public Property DefaultSize As String = ""
-        Public ReadOnly Property Address As New TextOnlyRange
-        Public ReadOnly Property ReturnAddress As New TextOnlyRange
+        Private pioAddress As TextOnlyRange
+        Private pioReturnAddress As TextOnlyRange
+        Public ReadOnly Property Address As Range
+            Get
+                Return Exists(pioAddress)
+            End Get
+        End Property
+        Public ReadOnly Property ReturnAddress As Range
+            Get
+                Return Exists(pioReturnAddress)
+            End Get
+        End Property
+        Private Shared Function Exists(ByVal address As TextOnlyRange) As Range
+            If address Is Nothing Then Throw New COMException("The active document doesn't include an envelope.", &H800A16DC)
+            Return address
+        End Function
+        ''' <summary>Adds the envelope with its recipient's address and, unless omitted, its return address.</summary>
+        Public Sub Insert(Optional ByRef ExtractAddress As Object = Nothing, Optional ByRef Address As Object = Nothing, Optional ByRef AutoText As Object = Nothing,
+                          Optional ByRef OmitReturnAddress As Object = Nothing, Optional ByRef ReturnAddress As Object = Nothing)
+            pioAddress = New TextOnlyRange With {.Text = If(Given(Address), CStr(Address), "")}
+            pioReturnAddress = If(Given(OmitReturnAddress) AndAlso CBool(OmitReturnAddress), Nothing, New TextOnlyRange With {.Text = If(Given(ReturnAddress), CStr(ReturnAddress), "")})
+        End Sub
     End Class
 
     Public Class PageSetup

@@ -14,11 +14,6 @@ Namespace Global.Microsoft.Office.Interop.Word
                 Return pioParagraph.Values.GetValue("ListType", WdListType.wdListNoNumbering)
             End Get
         End Property
-        Public ReadOnly Property ListString As String
-            Get
-                Return pioParagraph.Values.GetValue("ListString", "")
-            End Get
-        End Property
         Public ReadOnly Property ListLevelNumber As Integer
             Get
                 Return pioParagraph.Values.GetValue("ListLevelNumber", 1)
@@ -29,17 +24,6 @@ Namespace Global.Microsoft.Office.Interop.Word
                 Return New ListTemplate(pioParagraph)
             End Get
         End Property
-        ''' <summary>Numbers the paragraph (Word's default numbering, "%1.").</summary>
-        Public Sub ApplyNumberDefault(Optional ByRef DefaultListBehavior As Object = Nothing)
-            pioParagraph.Values("ListType") = WdListType.wdListSimpleNumbering
-            pioParagraph.Values("NumberFormat") = "%1."
-        End Sub
-        Public Sub ApplyBulletDefault(Optional ByRef DefaultListBehavior As Object = Nothing)
-            pioParagraph.Values("ListType") = WdListType.wdListBullet
-        End Sub
-        Public Sub RemoveNumbers(Optional ByRef NumberType As Object = Nothing)
-            pioParagraph.Values("ListType") = WdListType.wdListNoNumbering
-        End Sub
     End Class
 
     Public Class ListTemplate

@@ -540,25 +540,6 @@ Namespace Global.Microsoft.Office.Interop.Word
             End Get
         End Property
 
-        Public Function AddShape(ByVal Type As Integer, ByVal Left As Single, ByVal Top As Single, ByVal Width As Single, ByVal Height As Single, Optional ByRef Anchor As Object = Nothing) As Shape
-            Dim shape As New Shape(pioDocument)
-            shape.AutoShapeType = Type
-            shape.Left = Left
-            shape.Top = Top
-            shape.Width = Width
-            shape.Height = Height
-            shape.Name = "Shape " & (pioDocument.ShapeList.Count + 1)
-            pioDocument.ShapeList.Add(shape)
-            pioDocument.Saved = False
-            Return shape
-        End Function
-
-        Public Function AddTextbox(ByVal Orientation As Integer, ByVal Left As Single, ByVal Top As Single, ByVal Width As Single, ByVal Height As Single, Optional ByRef Anchor As Object = Nothing) As Shape
-            Dim shape As Shape = AddShape(1, Left, Top, Width, Height)
-            shape.Values("Type") = 17
-            Return shape
-        End Function
-
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
             Return pioDocument.ShapeList.ToList().GetEnumerator()
         End Function

@@ -229,11 +229,6 @@ Namespace Global.Microsoft.Office.Interop.Word
             pioEnd += Text.Length
         End Sub
 
-        Public Sub InsertBefore(ByVal Text As String)
-            pioDocument.ReplaceText(pioStart, pioStart, Text)
-            pioEnd += Text.Length
-        End Sub
-
         Public Sub InsertParagraphAfter()
             InsertAfter(vbCr)
         End Sub
@@ -246,8 +241,11 @@ Namespace Global.Microsoft.Office.Interop.Word
             Select Case Type
                 Case WdInformation.wdFirstCharacterLineNumber
                     Return pioDocument.Text.Substring(0, Math.Min(pioStart, pioDocument.Text.Length)).Count(Function(c) c = vbCr) + 1
-                Case WdInformation.wdActiveEndPageNumber, WdInformation.wdActiveEndAdjustedPageNumber, WdInformation.wdNumberOfPagesInDocument
-                    Return 1
+                Case WdInformation.wdActiveEndPageNumber, WdInformation.wdActiveEndAdjustedPageNumber
+                    Return pioDocument.Text.Substring(0, Math.Min(pioEnd, pioDocument.Text.Length)).Count(Function(c) c = ChrW(12)) + 1
+                Case WdInformation.wdNumberOfPagesInDocument
+                    ' One page, and one more after each page break (Chr 12) of the document.
+                    Return pioDocument.Text.Count(Function(c) c = ChrW(12)) + 1
                 Case Else
                     Return 0
             End Select
@@ -268,12 +266,6 @@ Namespace Global.Microsoft.Office.Interop.Word
                 Return New Range(pioDocument, pioStart, pioEnd)
             End Get
         End Property
-
-        Public Sub TypeText(ByVal Text As String)
-            pioDocument.ReplaceText(pioStart, pioEnd, Text)
-            pioStart += Text.Length
-            pioEnd = pioStart
-        End Sub
 
         Public Sub HomeKey(Optional ByRef Unit As Object = Nothing, Optional ByRef Extend As Object = Nothing)
             pioStart = 0
@@ -299,10 +291,6 @@ Namespace Global.Microsoft.Office.Interop.Word
         End Function
 
         Public ReadOnly Property Editors As New StandInCollection(Of Object)
-
-        Public Sub WholeStory()
-            SetRange(0, pioDocument.Text.Length)
-        End Sub
 
     End Class
 

@@ -348,7 +348,10 @@ Namespace Global.Microsoft.Office.Interop.Word
                 root.Add(New XElement("Revision", New XAttribute("Author", r.Author), New XAttribute("Date", r.Date.ToString("o")), New XAttribute("Type", r.Type),
                                       If(r.Range Is Nothing, "", r.Range.Text)))
             Next
-            root.Save(file)
+            ' A page break (Chr 12) is kept as a character reference, which XML's checks would refuse.
+            Using writer As Xml.XmlWriter = Xml.XmlWriter.Create(file, New Xml.XmlWriterSettings With {.CheckCharacters = False, .Indent = True})
+                root.Save(writer)
+            End Using
             Saved = True
         End Sub
 
@@ -356,7 +359,9 @@ Namespace Global.Microsoft.Office.Interop.Word
         Friend Sub Load(ByVal file As String)
             Dim root As XElement
             Try
-                root = XDocument.Load(file).Root
+                Using reader As Xml.XmlReader = Xml.XmlReader.Create(file, New Xml.XmlReaderSettings With {.CheckCharacters = False})
+                    root = XDocument.Load(reader).Root
+                End Using
             Catch ex As Exception
                 Return
             End Try

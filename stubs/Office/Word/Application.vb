@@ -96,7 +96,10 @@ Namespace Global.Microsoft.Office.Interop.Word
         Public ReadOnly Property RecentFiles As New RecentFiles
         Public Property DisplayDocumentInformationPanel As Boolean
         Public Property ShowStylePreviews As Boolean
+        ''' <summary>The folder that a file named without its folder is opened from.</summary>
+        Friend OpenDirectory As String
         Public Sub ChangeFileOpenDirectory(ByVal Path As String)
+            OpenDirectory = Path
         End Sub
         Public Property ShowVisualBasicEditor As Boolean
         Public Sub ResetIgnoreAll()
@@ -271,13 +274,16 @@ Namespace Global.Microsoft.Office.Interop.Word
                              Optional ByRef Format As Object = Nothing, Optional ByRef Encoding As Object = Nothing, Optional ByRef Visible As Object = Nothing,
                              Optional ByRef OpenAndRepair As Object = Nothing, Optional ByRef DocumentDirection As Object = Nothing, Optional ByRef NoEncodingDialog As Object = Nothing,
                              Optional ByRef XMLTransform As Object = Nothing) As Document
-            Dim file As String = Path.GetFullPath(CStr(FileName))
+            Dim file As String = Path.GetFullPath(If(pioApplication.OpenDirectory Is Nothing, CStr(FileName), Path.Combine(pioApplication.OpenDirectory, CStr(FileName))))
             If Not IO.File.Exists(file) Then Throw New COMException("Sorry, we couldn't find your file. " & file, &H800A13E9)
             Dim opened As Document = pioList.FirstOrDefault(Function(d) String.Equals(d.FullName, file, StringComparison.OrdinalIgnoreCase))
             If opened IsNot Nothing Then Return opened
             Dim document As New Document(pioApplication, file)
             document.Load(file)
             Add(document)
+            If Not Given(AddToRecentFiles) OrElse CBool(AddToRecentFiles) Then
+                pioApplication.RecentFiles.List.Add(New RecentFile With {.Name = IO.Path.GetFileName(file), .Path = IO.Path.GetDirectoryName(file), .Owner = pioApplication.RecentFiles})
+            End If
             Return document
         End Function
 

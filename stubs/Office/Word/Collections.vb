@@ -535,10 +535,13 @@ Namespace Global.Microsoft.Office.Interop.Word
         End Function
     End Class
 
+    ''' <summary>A file in Word's list of recent files (each document opened); Delete takes it off the list.</summary>
     Public Class RecentFile
+        Friend Owner As RecentFiles
         Public Property Name As String = ""
         Public Property Path As String = ""
         Public Sub Delete()
+            Owner.List.Remove(Me)
         End Sub
     End Class
 

@@ -480,7 +480,7 @@ Friend Class AU7x6109
             If oResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' When the unit was not closed, the saved registry values are still restored
                 ' before returning. On AuClosed they are left as they are.
-                If oResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If oResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     My.Component.TestComplete.RestoreRegistryValues(oUserParameters)
                 End If
                 Return oResult

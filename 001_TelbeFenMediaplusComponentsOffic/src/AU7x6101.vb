@@ -337,7 +337,7 @@ Friend Class AU7x6101
 
                 ' A NotReady state skips every restore. Any other non-Ready state restores the
                 ' registry values but not the user parameters.
-                If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
 

@@ -374,7 +374,7 @@ Friend Class AU7x6103
                 ' When CommonTasks fails, the registry is still restored unless the state is
                 ' Nok_noMSG, and the early Return skips RestoreParamUser and the view deletion
                 ' below.
-                If RdtState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok _
+                If RdtState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction _
                 Then My.Component.TestComplete.RestoreRegistryValues(savedUserParameters)
                 Return RdtState
             End If

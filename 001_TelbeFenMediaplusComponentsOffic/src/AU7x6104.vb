@@ -444,7 +444,7 @@ Friend Class AU7x6104
             If ValRetour.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On Stop, nothing is restored here. On any other non-Ready state, the
                 ' registry values saved in PreInit are restored before returning.
-                If ValRetour.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If ValRetour.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     My.Component.TestComplete.RestoreRegistryValues(userParams)
                 End If
                 Return ValRetour

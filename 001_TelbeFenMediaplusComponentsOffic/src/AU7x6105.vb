@@ -313,7 +313,7 @@ Partial Friend Class AU7x6105
             If IsReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' When the common tasks are not ready, the registry is still restored unless
                 ' the run was aborted. User parameters are not restored on this path.
-                If IsReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If IsReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     My.Component.TestComplete.RestoreRegistryValues(currentUserParameters)
                 End If
                 Return IsReady

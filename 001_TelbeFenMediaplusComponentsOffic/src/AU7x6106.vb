@@ -290,7 +290,7 @@ Friend Class AU7x6106
 
             If output.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Retablit la config, mais pas défaut car c'est elle qui le sauve avant l'exec du test
-                If output.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then My.Component.TestComplete.RestoreRegistryValues(userParameters)
+                If output.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 Return output
             End If
 

@@ -389,7 +389,7 @@ Friend Class AU7x6108
             If retVal.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' On any early exit other than Closing, the registry values saved in PreInit are
                 ' still restored. On Closing they are left as they are.
-                If retVal.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                If retVal.ReadyState <> ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
                 Return retVal

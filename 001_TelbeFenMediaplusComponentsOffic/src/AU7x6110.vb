@@ -390,7 +390,7 @@ Friend Class AU7x6110
                 ' is PreTestFailed. In both cases the method returns at once, so user
                 ' parameters are not restored and forward windows and the exercise view are
                 ' left in place.
-                If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
                 'quitter à la moindre erreur 

@@ -442,7 +442,7 @@ Friend Class AU7x6111
 
                 ' The registry is still restored when the common tasks return a state other
                 ' than Complete or Error. On Error nothing is restored.
-                If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
 

@@ -380,7 +380,7 @@ Friend Class AU7x6112
                 ' When CommonTasks returns Cancelled, the registry values are left as they
                 ' are. Any other non-Ready state restores them before returning.
                 ' RestoreParamUser is skipped in both cases.
-                If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     proj.TestComplete.RestoreRegistryValues(userParameters)
                 End If
 

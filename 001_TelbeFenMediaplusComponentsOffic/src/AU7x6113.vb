@@ -226,7 +226,7 @@ Friend Class AU7x6113
             If myReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' On a non-Ready result, registry values are still restored unless the state is
                 ' Failed. User parameters and the JALRALOR view are left as they are on this path.
-                If myReadyState.ReadyState <> ReadyState.EnuReadyState.Ko Then
+                If myReadyState.ReadyState <> ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     My.Component.TestComplete.RestoreRegistryValues(savedUserParameters)
                 End If
                 Return myReadyState

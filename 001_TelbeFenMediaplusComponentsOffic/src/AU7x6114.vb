@@ -365,7 +365,7 @@ Friend Class AU7x6114
             ' setting are not written back.
             If state.ReadyState <> PluginBase.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Restaurer les parametres avant la sortie
-                If state.ReadyState <> PluginBase.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If state.ReadyState <> PluginBase.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     ' Counterpart of SaveRegistryValues in PreInit. It runs on this early path
                     ' and again in part 3 of the normal path.
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)

@@ -308,7 +308,7 @@ Friend Class AU7x6115
                 ' ReadInformationNotes returns without restoring registry values. Any other
                 ' failure restores them before returning. In both cases restoreRegistryKey is
                 ' skipped.
-                If readystate.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If readystate.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
                 Return readystate

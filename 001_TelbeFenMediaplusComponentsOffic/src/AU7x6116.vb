@@ -335,7 +335,7 @@ Class AU7x6116
                 ' When the common step fails without being a cancel, the registry values saved
                 ' in PreInit are still put back before returning. On a cancel they are left as
                 ' they are.
-                If _result.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If _result.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     My.Component.TestComplete.RestoreRegistryValues(userParams)
                 End If
                 Return _result

@@ -448,7 +448,7 @@ Friend Class AU7x6117
 
                 ' An Interrupted state skips the registry restore. Every other non-valid state
                 ' restores it before returning.
-                If Not readyState.ReadyState = ReadyState.EnuReadyState.Ok Then
+                If Not readyState.ReadyState = ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
                 Return readyState

@@ -507,7 +507,7 @@ Friend Class AU7x6118
                 ' When the common tasks fail, the registry values saved in PreInit are still
                 ' restored, unless the state is IsAlreadyOk. Everything else below is then
                 ' skipped.
-                If enReadyState.ReadyState <> enReadyState.enuReadyState.Ok Then
+                If enReadyState.ReadyState <> enReadyState.enuReadyState.ShowDialogAndWaitForManualAction Then
                     My.Component.TestComplete.RestoreRegistryValues(Me.userParameters)
 
                 End If

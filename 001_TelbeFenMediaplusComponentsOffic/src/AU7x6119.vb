@@ -333,7 +333,7 @@ Friend Class AU7x6119
                 ' When CommonTasks is not Ready, registry values are still restored unless the
                 ' state is Error. An Error state returns with nothing restored, and
                 ' RestoreParamUser is skipped on every early return.
-                If Not r.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then My.Component.TestComplete.RestoreRegistryValues(userParameters)
+                If Not r.ReadyState = AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 Return r
             End If
             ' Same search as in Test. A help window opened by the learner is closed before the

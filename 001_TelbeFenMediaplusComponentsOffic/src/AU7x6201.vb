@@ -401,7 +401,7 @@ Class AU7x6201
                 ' If CommonTasks fails, the registry is restored unless the unit must be
                 ' reinitialized. Either way, the search clearing, parameter restore and view
                 ' deletion below are skipped.
-                If (testcomplete_Status.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
+                If (testcomplete_Status.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction) Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
 

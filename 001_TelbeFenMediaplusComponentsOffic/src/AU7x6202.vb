@@ -393,7 +393,7 @@ Friend Class AU7x6202
 
                 ' When CommonTasks does not continue, registry values are still restored unless
                 ' the state is STOP, and the rest of the clean-up below is skipped.
-                If readyState.ReadyState <> ReadyState.EnuReadyState.Ko Then
+                If readyState.ReadyState <> ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
                 Return readyState

@@ -313,7 +313,7 @@ Friend Class AU7x6203
 			' A Skipped state returns without restoring the registry; any other non-ready
 			' state still restores it, and RestoreParamUser is not called.
 			If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
-				If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
+				If ret.ReadyState <> ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
 					My.Component.TestComplete.RestoreRegistryValues(userParameters)
 				End If
 				Return ret

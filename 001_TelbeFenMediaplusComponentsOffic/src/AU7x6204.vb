@@ -351,7 +351,7 @@ Friend Class AU7x6204
             If ret.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Registry values are restored on any failed common-task state except
                 ' eNotExecuted, before returning.
-                If ret.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If ret.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     'restauration des clés du registre
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
 

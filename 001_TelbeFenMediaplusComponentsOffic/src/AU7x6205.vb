@@ -285,7 +285,7 @@ Class AU7x6205
             If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On CloseWizard the registry is left untouched. For other failures it is
                 ' restored, but the user parameters are not.
-                If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     'enregistre valeurs registry
                     My.Component.TestComplete.RestoreRegistryValues(userParams)
                 End If

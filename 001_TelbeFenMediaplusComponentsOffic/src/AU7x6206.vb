@@ -437,7 +437,7 @@ Friend Class AU7x6206
             ' When CommonTasks does not succeed, rules and folders are left in place. Registry
             ' values are still restored unless the state is Failure.
             If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
                 Return readyState

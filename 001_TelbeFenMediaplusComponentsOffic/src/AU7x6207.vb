@@ -328,7 +328,7 @@ Friend Class AU7x6207
             ' not isOK restores the saved registry values before returning, because the
             ' cleanup below is skipped.
             If ret.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                If ret.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If ret.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     My.Component.TestComplete.RestoreRegistryValues(userParams)
                 End If
                 Return ret

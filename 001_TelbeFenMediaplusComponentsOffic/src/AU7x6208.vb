@@ -417,7 +417,7 @@ Friend Class AU7x6208
             ' is KO, and the phase ends without touching the draft.
             If Status.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Rétablir certained valeurs dans la base de registre
-                If Status.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.KO Then _
+                If Status.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then _
                     My.Component.TestComplete.RestoreRegistryValues(userParams)
 
                 Return Status

@@ -340,7 +340,7 @@ Friend Class AU7x6209
             If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' On Cancel the saved registry values are not restored. On any other non-Ready
                 ' state they are restored before returning.
-                If result.ReadyState <> ReadyState.EnuReadyState.Ko Then
+                If result.ReadyState <> ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
                 Return result

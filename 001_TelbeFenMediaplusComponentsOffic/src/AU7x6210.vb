@@ -396,7 +396,7 @@ Friend Class AU7x6210
             ' enuKO. On either path the method returns before the user parameters and the view
             ' are restored.
             If tmpReadyState.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then
-                If tmpReadyState.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then
+                If tmpReadyState.ReadyState <> AU.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
 

@@ -384,7 +384,7 @@ Friend Class AU7x6211
             Dim state = My.Component.TestComplete.CommonTasks()
             If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Si erreur sévère, ne pas restaurer les valeurs de registry.
-                If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
                 Return state

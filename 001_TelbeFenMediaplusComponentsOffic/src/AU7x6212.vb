@@ -394,7 +394,7 @@ Friend Class AU7x6212 : Inherits AssignedUnitModel
             ' are not restored.
             If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
 
-                If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                If result.ReadyState <> ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
                 Return result

@@ -360,7 +360,7 @@ Friend Class AU7x6214
             Dim myReadyState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks()
             If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Faire cette liste, en se mettant du côté de la reproductibilité de l'environnement et non le la nécessité de la donnée
-                If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     ' On any non-fatal failure only the registry values are restored here, and
                     ' the user parameters saved in PreInit are left as they are.
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)

@@ -635,7 +635,7 @@ Friend Class AU7x6215
             ' A failed common task returns early. Registry values are still restored, except for
             ' the ReadOK1 state.
             If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then
-                If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then
+                If (state.ReadyState <> ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction) Then
                     My.Component.TestComplete.RestoreRegistryValues(userParams)
                 End If
                 Return state

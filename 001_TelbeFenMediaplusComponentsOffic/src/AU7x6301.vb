@@ -377,7 +377,7 @@ Friend Class AU7x6301
             ' restored before returning. A Warning returns with them left as they are. User
             ' parameters are not restored on either path.
             If ready.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then
-                If ready.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If ready.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     'restorer les elements modifiés par l'utilisateur 
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If

@@ -329,7 +329,7 @@ Friend Class AU7x6302
                 ' A Manual state returns without restoring the registry. Any other non-Ready state
                 ' restores the registry values before returning, so the learner's settings are not
                 ' left changed.
-                If (readyStateToReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
+                If (readyStateToReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction) Then
                     'Restaure les valeurs statiques dans la base de registre
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If

@@ -506,7 +506,7 @@ Friend Class AU7x6303
             ' Abord. RestoreParamUser and the item cleanup below are skipped in both cases.
             If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 '  Restore registry values
-                If state.ReadyState <> ReadyState.EnuReadyState.Ok Then My.Component.TestComplete.RestoreRegistryValues(userParams)
+                If state.ReadyState <> ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then My.Component.TestComplete.RestoreRegistryValues(userParams)
 
                 ' This returns without FinTrace and without MyBase.TestComplete.
                 Return state

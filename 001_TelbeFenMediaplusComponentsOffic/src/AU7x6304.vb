@@ -348,7 +348,7 @@ Friend Class AU7x6304
             If renvoi.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' A Cancel state restores nothing. Any other non-Ok state restores the
                 ' registry values but not the user settings, and FinalTasks is skipped.
-                If renvoi.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If renvoi.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
                 Return renvoi

@@ -309,7 +309,7 @@ Friend Class AU7x6305
             ' After a failed CommonTasks, the registry is restored for every non-Ok state
             ' except SoftError, which returns with the saved values left unapplied.
             If readyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                If readyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If readyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
                 Return readyState

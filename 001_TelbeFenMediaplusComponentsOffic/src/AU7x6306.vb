@@ -331,7 +331,7 @@ Friend Class AU7x6306
                 ' When the common tasks fail, the registry is still restored unless the state
                 ' is Error. The return skips the option reset, the parameter restore and the
                 ' view deletion.
-                If re.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If re.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     ' States other than Error still get the registry restored before
                     ' returning.
                     My.Component.TestComplete.RestoreRegistryValues(userParams)

@@ -524,7 +524,7 @@ Friend Class AU7x6307
             ' On any state other than ReadyOK the unit stops here. Registry values are
             ' restored unless the state is Cancel.
             If retour.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
-                If retour.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ko Then
+                If retour.ReadyState <> AssignedUnit.ReadyState.enuReadyState.ShowDialogAndWaitForManualAction Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
                 Return retour

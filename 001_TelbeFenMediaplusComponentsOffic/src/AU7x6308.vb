@@ -590,7 +590,7 @@ Friend Class AU7x6308
                 ' When common tasks fail with anything but Exceptionnal_Error, registry values
                 ' are still put back before returning. On an exceptional error they are left
                 ' as they are.
-                If Not value.ReadyState = ReadyState.EnuReadyState.Ok Then
+                If Not value.ReadyState = ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     C.TestComplete.RestoreRegistryValues(myUserParameters)
                 End If
                 Return value

@@ -357,7 +357,7 @@ Friend Class AU7x6309
             If Not readyStateRetour.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On LessonChangeRequested the saved registry values are not restored here. In
                 ' every non-success case the task is neither closed nor deleted.
-                If Not readyStateRetour.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If Not readyStateRetour.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
                 Return readyStateRetour

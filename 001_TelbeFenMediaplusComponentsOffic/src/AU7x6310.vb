@@ -362,7 +362,7 @@ Friend Class AU7x6310
                 ' On NeedRestart the registry values are deliberately not restored here. On
                 ' any other non-Ok state they are restored before returning, so no cleanup
                 ' below runs.
-                If (ReadyState.ReadyState <> ReadyState.EnuReadyState.Ok) Then My.Component.TestComplete.RestoreRegistryValues(userParameters)
+                If (ReadyState.ReadyState <> ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction) Then My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 Return ReadyState
             End If
 

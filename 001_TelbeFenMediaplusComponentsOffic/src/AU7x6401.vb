@@ -355,7 +355,7 @@ Friend Class AU7x6401
 			If retour.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				' On any non-success result other than FailedReady, registry values are still
 				' restored before returning; on FailedReady they are left as they are.
-				If retour.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+				If retour.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
 					My.Component.TestComplete.RestoreRegistryValues(userParameters)
 				End If
 				Return retour

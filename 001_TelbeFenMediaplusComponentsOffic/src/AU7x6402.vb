@@ -371,7 +371,7 @@ Friend Class AU7x6402
                 ' next attempt runs with the settings PreInit prepared. Any other non-yes
                 ' state restores only the registry before returning. RestoreParamUser runs
                 ' only on the success path below.
-                If rsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If rsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     'Restitution des différentes valeurs de la base de registre modifiées lord du déroulement du test
                     My.Component.TestComplete.RestoreRegistryValues(userParams)
                 End If

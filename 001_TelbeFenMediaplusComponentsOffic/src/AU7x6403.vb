@@ -362,7 +362,7 @@ Class AU7x6403
 
                 ' On Syncing the state is returned without restoring the registry. Any other
                 ' non-Ready state restores it before returning.
-                If tmpReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
+                If tmpReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.ShowDialogAndWaitForManualAction Then
                     My.Component.TestComplete.RestoreRegistryValues(savedUserParameters)
                 End If
 

@@ -301,7 +301,7 @@ Class AU7x6404
             ' Cancel nothing is restored. User parameters and final tasks are skipped in both
             ' cases.
             If currentState.ReadyState <> ReadyState.EnuReadyState.Ok Then
-                If currentState.ReadyState <> ReadyState.EnuReadyState.Ko Then
+                If currentState.ReadyState <> ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
                 Return currentState

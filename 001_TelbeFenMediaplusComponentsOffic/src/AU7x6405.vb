@@ -391,7 +391,7 @@ Friend Class AU7x6405
         Try
             Dim tmpReadyState = My.Component.TestComplete.CommonTasks()
             If tmpReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
-                If tmpReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
+                If tmpReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.ShowDialogAndWaitForManualAction Then
                     My.Component.TestComplete.RestoreRegistryValues(userParams)
                 End If
                 Return tmpReadyState

@@ -595,7 +595,7 @@ Friend Class AU7x6406 : Inherits AssignedUnitModel
                 ' When the common tasks fail, the registry is still restored, except when the
                 ' state is Warning_Not_Restore_Profil. In both cases the method returns before the
                 ' new mails are closed and before FinalTasks runs.
-                If result.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If result.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
                 Return result

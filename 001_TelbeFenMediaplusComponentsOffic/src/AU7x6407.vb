@@ -498,7 +498,7 @@ Partial Friend Class AU7x6407
             ' On a failure other than NonBlockingError, registry values are still restored
             ' before returning. On NonBlockingError, nothing is restored here.
             If sTache.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                If sTache.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If sTache.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
                 Return sTache

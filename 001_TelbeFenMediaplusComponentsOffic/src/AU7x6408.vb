@@ -340,7 +340,7 @@ Friend Class AU7x6408
             If r.ReadyState <> 1 Then
                 ' This early return skips RestoreParamUser and the view removal. Only registry
                 ' values are restored, and not for state 3.
-                If r.ReadyState <> 3 Then
+                If r.ReadyState <> ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
                 Return r

@@ -359,7 +359,7 @@ Friend Class AU7x6409
                 ' A Verifying state returns without restoring anything. Any other not-ready
                 ' state still restores the registry keys saved in PreInit, but not the user
                 ' parameters or the exercise folder view.
-                If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                If ret.ReadyState <> ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     'Restauration des clés de Registre
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If

@@ -456,7 +456,7 @@ Friend Class AU7x6410
             ' When the common tasks are not ready, no cleanup runs. The registry values are
             ' still restored, except when the state is Breaked.
             If res.ReadyState <> ReadyState.EnuReadyState.Ok Then
-                If res.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                If res.ReadyState <> ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
 

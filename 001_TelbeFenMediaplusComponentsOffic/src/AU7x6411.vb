@@ -492,7 +492,7 @@ Friend Class AU7x6411
 
             Dim localReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks()
             If localReadyState.ReadyState <> 1 Then
-                If localReadyState.ReadyState <> 3 Then
+                If localReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
                 Return localReadyState

@@ -309,7 +309,7 @@ Friend Class AU7x6412
             If returnState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' When common tasks are not Ready, registry values are still restored unless
                 ' the state is SkipNext. User parameters are not restored on this path.
-                If returnState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If returnState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
                 Return returnState

@@ -375,7 +375,7 @@ Friend Class AU7x6413
             ' them before returning.
             If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then
 
-                If state.ReadyState <> ReadyState.EnuReadyState.Ko Then
+                If state.ReadyState <> ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
 
                     My.Component.TestComplete.RestoreRegistryValues(userParams)
 

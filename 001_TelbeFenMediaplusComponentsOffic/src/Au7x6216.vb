@@ -371,7 +371,7 @@ Friend Class AU7x6216 : Inherits AssignedUnitModel
             ' values saved in PreInit, but not the user parameters. An inProgress state
             ' returns with nothing restored.
             If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
-                If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                If result.ReadyState <> ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
                 Return result

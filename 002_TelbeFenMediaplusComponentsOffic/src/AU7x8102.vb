@@ -365,7 +365,7 @@ Friend Class AU7x8102
             If result.ReadyState <> ReadyState.EnuReadyState.OK Then
                 ' On a failed common step, registry values are still put back unless the state
                 ' is Abort. On Abort nothing is restored here.
-                If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                If result.ReadyState <> ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     My.Component.TestComplete.restoreRegistryValues(userParameters)
                 End If
                 Return result

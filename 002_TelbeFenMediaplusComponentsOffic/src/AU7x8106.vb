@@ -402,7 +402,7 @@ Class AU7x8106
                 ' When the common tasks fail, the user's registry values are still restored
                 ' unless the state is UNKNOWN. The message and the dictionary changes are left
                 ' as they are in that case.
-                If result.ReadyState <> EnuReadyState.Ok Then
+                If result.ReadyState <> EnuReadyState.ShowDialogAndWaitForManualAction Then
                     My.Component.TestComplete.RestoreRegistryValues(userParams)
                 End If
                 Return result

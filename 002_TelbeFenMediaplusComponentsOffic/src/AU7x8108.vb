@@ -422,7 +422,7 @@ Friend Class AU7x8108
             If rs.ReadyState <> ReadyState.EnuReadyState.OK Then
                 ' If CommonTasks fails, the registry values saved in PreInit are still restored,
                 ' except when the state is NoDisplay.
-                If rs.ReadyState <> ReadyState.EnuReadyState.Ko Then My.Component.TestComplete.RestoreRegistryValues(userParameters)
+                If rs.ReadyState <> ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 Return rs
             End If
 #End Region

@@ -371,7 +371,7 @@ Friend Class AU7x8109
                 ' An Abort state returns without restoring anything. Any other non-Ready state
                 ' restores only the registry values and then returns, skipping
                 ' RestoreParamUser, the view deletion and FinalTasks.
-                If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     'restoration des valeurs de la base de registres.
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If

@@ -350,7 +350,7 @@ Friend Class AU7x8111
 			If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				' In the CLOSE state the registry values are left as they are. Every other
 				' non-ready state restores them before returning.
-				If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ko Then
+				If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
 					My.Component.TestComplete.RestoreRegistryValues(userParameters)
 				End If
 				Return readyState

@@ -364,7 +364,7 @@ Class AU7x8112
             If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Settings are restored even when the common tasks fail, except when the
                 ' player is to be closed.
-                If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then My.Component.TestComplete.RestoreRegistryValues(userParameters)
+                If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 Return ReadyState
             End If
 

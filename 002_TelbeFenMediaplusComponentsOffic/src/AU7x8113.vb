@@ -448,7 +448,7 @@ Friend Class AU7x8113
                 ' without restoring and lets the next call carry on. Any other non-Done state
                 ' is an error, and the registry is restored here because the normal restore
                 ' further down is skipped.
-                If (status.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
+                If (status.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction) Then
                     'Il y a eu une erreur dans l'action personnalisée - restaurer le paramétrage 
                     My.Component.TestComplete.RestoreRegistryValues(userParams)
 

@@ -344,7 +344,7 @@ Friend Class AU7x8114
             If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' A Canceled state returns without restoring the registry. Any other failure
                 ' restores it first.
-                If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
                 Return ready

@@ -317,7 +317,7 @@ Friend Class AU7x8115
             ' the state is AU_Failed. The user parameters and the reminder setting are not
             ' restored on this path.
             If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
 

@@ -264,7 +264,7 @@ Friend Class AU7x8117
             If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' When CommonTasks is not Ready, registry values are restored unless the state
                 ' is ReadyWithNoError, and the method returns before any task is removed.
-                If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     My.Component.TestComplete.RestoreRegistryValues(Me.userParameters)
                 End If
                 Return ret

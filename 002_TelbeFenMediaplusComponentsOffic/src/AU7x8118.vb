@@ -389,7 +389,7 @@ Friend Class AU7x8118
             ' When the common tasks fail, the registry is restored unless the state is
             ' NOT_READY_BUT_CRITICAL. The rest of the cleanup is skipped.
             If tmpReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                If tmpReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If tmpReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     My.Component.TestComplete.RestoreRegistryValues(userParams)
                 End If
                 Return tmpReady

@@ -423,7 +423,7 @@ Friend Class AU7x8119
             If currentReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' When the step was cancelled, the registry values are left as they are. For any
                 ' other state that is not Ready, they are restored before returning.
-                If currentReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If currentReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     My.Component.TestComplete.RestoreRegistryValues(savedUserParameters)
                 End If
                 Return currentReadyState

@@ -404,7 +404,7 @@ Class AU7x8201
             ' except ReadyWithWarning. In both cases the method returns at once, so the search
             ' reset, parameter restore and view deletion below do not run.
             If tmpState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                If tmpState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If tmpState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     'Restauration de la base de registre
                     My.Component.TestComplete.RestoreRegistryValues(userParams)
                 End If

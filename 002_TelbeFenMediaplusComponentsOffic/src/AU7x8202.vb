@@ -339,7 +339,7 @@ Friend Class AU7x8202
             ' On any non-Ready state other than Stop, the registry values saved in PreInit are
             ' put back before returning. On Stop they are left as they are.
             If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
-                If state.ReadyState <> ReadyState.EnuReadyState.Ko Then
+                If state.ReadyState <> ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     My.Component.TestComplete.RestoreRegistryValues(savedUserParameters)
                 End If
                 Return state

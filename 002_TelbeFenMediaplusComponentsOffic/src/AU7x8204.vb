@@ -424,7 +424,7 @@ Friend Class AU7x8204
             ' FatalError. User parameters, search folders and the view are left as they are on
             ' this path.
             If currentReadystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                If currentReadystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If currentReadystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     My.Component.TestComplete.RestoreRegistryValues(userParams)
                 End If
                 Return currentReadystate

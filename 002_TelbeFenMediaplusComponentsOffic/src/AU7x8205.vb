@@ -302,7 +302,7 @@ Friend Class AU7x8205
                 ' If CommonTasks returns a state other than OK or KO, only the registry values
                 ' are restored. On KO nothing is restored. The saved ParamUser is restored
                 ' only on the OK path below.
-                If eReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.KO Then
+                If eReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     My.Component.TestComplete.RestoreRegistryValues(savedUserParameters)
                 End If
                 Return eReadyState

@@ -354,7 +354,7 @@ Friend Class AU7x8206
             If rsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Registry values are restored even when the common tasks stop the phase
                 ' early. The one exception is when the application has closed.
-                If rsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If rsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
                 Return rsReadyState

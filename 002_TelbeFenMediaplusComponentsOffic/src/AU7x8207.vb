@@ -562,7 +562,7 @@ Friend Class AU7x8207
             ' state restores the values saved in PreInit before returning.
             If Not tempReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
-                If Not tempReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If Not tempReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
 
                     My.Component.TestComplete.RestoreRegistryValues(userParams)
 

@@ -319,7 +319,7 @@ Friend Class AU7x8210
             If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' On failure the user parameters are not restored, only the registry values.
                 ' When the learner abandoned, even the registry is left as it is.
-                If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                If result.ReadyState <> ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     My.Component.TestComplete.RestoreRegistryValues(userParams)
                 End If
                 Return result

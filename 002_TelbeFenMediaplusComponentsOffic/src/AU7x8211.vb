@@ -364,7 +364,7 @@ Friend Class AU7x8211
                 ' Registry values are restored on every non-ready outcome except CannotBeTested.
                 ' In that case the early return also skips RestoreParamUser and the signature
                 ' cleanup.
-                If Not retour.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If Not retour.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
                 Return retour

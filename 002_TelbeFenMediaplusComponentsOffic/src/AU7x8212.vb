@@ -496,7 +496,7 @@ Friend Class AU7x8212
             If (Not preTestResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 ' When CommonTasks is not Ready, the rest of the cleanup is skipped. Registry
                 ' values are still restored unless the step was Skipped.
-                If (preTestResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
+                If (preTestResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction) Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
 

@@ -342,7 +342,7 @@ Friend Class AU7x8213
             If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On Cancelled, the registry snapshot is not restored. On any other not-ready
                 ' state it is, but the user parameters and the view are left as they are.
-                If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
                 Return res

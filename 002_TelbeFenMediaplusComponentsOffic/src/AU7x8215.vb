@@ -357,7 +357,7 @@ Friend Class AU7x8215
                     TraceHelp.FinTrace("FinalTasks", "TestComplete")
                     Return result
                 End If
-                If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
                 Return result

@@ -289,7 +289,7 @@ Friend Class AU7x8216
                 ' On IncorrectConfiguration the registry values are left untouched. Any other
                 ' failure still restores them, but user parameters are restored only when the
                 ' common tasks succeed.
-                If Readystate.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If Readystate.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
                 Return Readystate

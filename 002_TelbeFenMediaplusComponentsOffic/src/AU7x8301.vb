@@ -352,7 +352,7 @@ Friend Class AU7x8301
             ' When common cleanup fails, the registry is still restored, unless the state
             ' reports NotOkCleanupOk.
             If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then
-                If Not (state.ReadyState = ReadyState.EnuReadyState.Ok) Then
+                If Not (state.ReadyState = ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction) Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
                 Return state

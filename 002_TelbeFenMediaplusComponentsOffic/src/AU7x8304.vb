@@ -376,7 +376,7 @@ Friend Class AU7x8304
             ' When CommonTasks fails, registry values are still restored unless the state is
             ' LoadedSuccessfully. User parameters are not restored on this path.
             If tmpReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
-                If tmpReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                If tmpReadyState.ReadyState <> ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
 
                 End If

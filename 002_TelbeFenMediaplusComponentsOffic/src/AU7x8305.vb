@@ -299,7 +299,7 @@ Class AU7x8305
             If readyState.ReadyState <> EnuReadyState.Ok Then
                 ' A Warning returns without restoring the registry. Any other failure restores it
                 ' before returning.
-                If readyState.ReadyState <> EnuReadyState.Ko Then
+                If readyState.ReadyState <> EnuReadyState.ShowDialogAndWaitForManualAction Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
 
                 End If

@@ -361,7 +361,7 @@ Friend Class AU7x8307
             Dim ret As ReadyState = My.Component.TestComplete.CommonTasks()
             If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' On an early stop, the saved values are restored unless the state is Failed.
-                If ret.ReadyState <> ReadyState.EnuReadyState.Ko Then My.Component.TestComplete.RestoreRegistryValues(userParameters)
+                If ret.ReadyState <> ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 Return ret
             End If
 

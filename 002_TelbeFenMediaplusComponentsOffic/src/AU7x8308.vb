@@ -387,7 +387,7 @@ Friend Class AU7x8308
                 ' If CommonTasks fails, registry values are still restored unless the result
                 ' is TestResultImpossible. User parameters, categories and views are left as
                 ' they are.
-                If res.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                If res.ReadyState <> ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
 
                 End If

@@ -379,7 +379,7 @@ Friend Class AU7x8401
             ' state is Abort. RestoreParamUser and the mailbox cleanup are skipped on that
             ' path.
             If readystate.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                If readystate.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If readystate.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
 

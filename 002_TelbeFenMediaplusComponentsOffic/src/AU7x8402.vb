@@ -397,7 +397,7 @@ Friend Class AU7x8402
             If (myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 ' On a non-Ready state other than Invalid, only registry values are restored and
                 ' user parameters stay as they are. On Invalid, nothing is restored.
-                If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     My.Component.TestComplete.RestoreRegistryValues(savedUserParameters)
                 End If
                 Return myReadyState

@@ -333,7 +333,7 @@ Friend Class AU7x8403
             ' the new invitations. Registry values are restored unless the state is Exit.
             If State.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
 
-                If State.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
+                If State.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.ShowDialogAndWaitForManualAction Then
                     'Restore la valeur de la TraceMode dans la BDR
                     My.Component.TestComplete.RestoreRegistryValues(currentUserParameters)
                 End If

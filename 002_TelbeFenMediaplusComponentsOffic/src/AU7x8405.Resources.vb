@@ -349,7 +349,7 @@ Partial Friend Class AU7x8405
                 ' When CommonTasks is not Ready, registry values are still restored unless the
                 ' state is Fatal. The practice message and user parameters are left as they
                 ' are in that case.
-                If result.ReadyState <> jalralorIBase.AssignedUnit.ReadyState.enuReadyState.Ko Then
+                If result.ReadyState <> jalralorIBase.AssignedUnit.ReadyState.enuReadyState.ShowDialogAndWaitForManualAction Then
                     jalralorComPRO.AssignedUnits.My.Component.TestComplete.RestoreRegistryValues(userParameters)
 
                 End If

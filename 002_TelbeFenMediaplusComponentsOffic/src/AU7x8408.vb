@@ -343,7 +343,7 @@ Friend Class AU7x8408
             If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' Registry values are restored on any non-Ready result except Help. On this
                 ' path the user parameters and the calendar view are left as they are.
-                If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                If result.ReadyState <> ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
                 Return result

@@ -535,7 +535,7 @@ Friend Class AU7x8410
             If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' In this path, the sample messages, the JALRALOR view and the saved views are
                 ' left as they are. Only registry values are restored, and not for Ignore.
-                If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                If result.ReadyState <> ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
                 Return result

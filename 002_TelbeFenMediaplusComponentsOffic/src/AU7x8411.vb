@@ -393,7 +393,7 @@ Friend Class AU7x8411
             If myReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' When CommonTasks is not Ready, registry values are still restored unless it
                 ' reported HasError; user parameters are restored only on the ready path.
-                If myReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If myReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     My.Component.TestComplete.RestoreRegistryValues(myUserParameters)
                 End If
 

@@ -411,7 +411,7 @@ Friend Class AU7x8413
             If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On Abort the saved registry values are not restored. For any other state
                 ' that is not Ready they are restored before returning.
-                If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     My.Component.TestComplete.RestoreRegistryValues(Me.userParams)
                 End If
                 Return state

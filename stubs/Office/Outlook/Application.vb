@@ -24,10 +24,6 @@ Namespace Global.Microsoft.Office.Interop.Outlook
             pioSession.Attach(Me)
             pioExplorers = New Explorers(Me)
             pioProcess = Microsoft.Office.StandIn.OfficeProcess.Start("OUTLOOK", "Outlook", version)
-            ' Outlook creates its default profile on its first run.
-            Using key As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\Microsoft\Office\" & version & "\Outlook")
-                If key.GetValue("DefaultProfile") Is Nothing Then key.SetValue("DefaultProfile", CurrentProfileName)
-            End Using
             SyncLock Application.RunningInstances
                 Application.RunningInstances.Add(Me)
             End SyncLock
@@ -45,7 +41,14 @@ Namespace Global.Microsoft.Office.Interop.Outlook
             End Get
         End Property
 
-        Friend Const CurrentProfileName As String = "Outlook"
+        ''' <summary>The profile Outlook runs with: the default profile its first run wrote (HKCU, this version's Outlook key), Nothing when it has none.</summary>
+        Friend ReadOnly Property DefaultProfile As String
+            Get
+                Using key As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\" & pioVersion & "\Outlook")
+                    Return If(key Is Nothing, Nothing, CStr(key.GetValue("DefaultProfile")))
+                End Using
+            End Get
+        End Property
 
         Public ReadOnly Property Session As [NameSpace]
             Get
@@ -228,10 +231,10 @@ Namespace Global.Microsoft.Office.Interop.Outlook
             End Get
         End Property
 
-        ''' <summary>The profile Outlook runs with ("Outlook", the one it creates on its first run).</summary>
+        ''' <summary>The profile Outlook runs with (the registry's DefaultProfile).</summary>
         Public ReadOnly Property CurrentProfileName As String
             Get
-                Return _Application.CurrentProfileName
+                Return pioApplication.DefaultProfile
             End Get
         End Property
 
@@ -287,7 +290,9 @@ Namespace Global.Microsoft.Office.Interop.Outlook
         Public Sub Logoff()
         End Sub
 
+        ''' <summary>Closes the store whose root folder this is: it leaves the session's stores.</summary>
         Public Sub RemoveStore(ByVal folder As MAPIFolder)
+            pioStores.List.RemoveAll(Function(s) s.GetRootFolder() Is folder)
         End Sub
 
     End Class
@@ -425,7 +430,6 @@ Namespace Global.Microsoft.Office.Interop.Outlook
         Public ReadOnly Property DeliveryStore As Store
         Public Property AccountType As OlAccountType = OlAccountType.olPop3
         Public Property DisplayName As String = "Outlook"
-        Public Property UserName As String = ""
     End Class
 
     Public Class Accounts
@@ -452,7 +456,6 @@ Namespace Global.Microsoft.Office.Interop.Outlook
 
     Public Class Category
         Public Property Name As String
-        Public Property Color As OlCategoryColor
 
     End Class
 
@@ -476,7 +479,7 @@ Namespace Global.Microsoft.Office.Interop.Outlook
         End Property
 
         Public Function Add(ByVal name As String, Optional ByVal color As Object = Nothing, Optional ByVal shortcutKey As Object = Nothing) As Category
-            Dim created As New Category With {.Name = name, .Color = If(color Is Nothing, OlCategoryColor.olCategoryColorNone, CType(color, OlCategoryColor))}
+            Dim created As New Category With {.Name = name}
             List.Add(created)
             Return created
         End Function
@@ -629,10 +632,8 @@ Namespace Global.Microsoft.Office.Interop.Outlook
             End Get
         End Property
 
+        ''' <summary>Clears the search box: the stand-in's explorer holds no search (the parts read the box through Windows), so there is none to clear.</summary>
         Public Sub ClearSearch()
-        End Sub
-
-        Public Sub Search(ByVal query As String, ByVal searchScope As Integer)
         End Sub
     End Class
 

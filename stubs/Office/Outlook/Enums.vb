@@ -131,16 +131,4 @@ Namespace Global.Microsoft.Office.Interop.Outlook
         olOptional = 2
     End Enum
 
-    Public Enum OlObjectClass
-        olAppointment = 26
-        olContact = 40
-        olDistributionList = 69
-        olJournal = 42
-        olMail = 43
-        olNote = 44
-        olPost = 45
-        olTask = 48
-        olSharing = 104
-    End Enum
-
 End Namespace

@@ -37,7 +37,6 @@ Namespace Global.Microsoft.Office.Interop.Outlook
 
         Public Property Name As String
         Public ReadOnly Property DefaultItemType As OlItemType
-        Public Property Description As String
         Public Property ShowAsOutlookAB As Boolean
 
         Public ReadOnly Property EntryID As String
@@ -146,17 +145,6 @@ Namespace Global.Microsoft.Office.Interop.Outlook
             If parentFolder IsNot Nothing Then parentFolder.Folders.List.Remove(Me)
             destination.Folders.List.Add(New MAPIFolder(Me, destination))
         End Sub
-
-        Friend Shared Function DefaultFolderFor(ByVal type As OlItemType) As OlDefaultFolders
-            Select Case type
-                Case OlItemType.olAppointmentItem : Return OlDefaultFolders.olFolderCalendar
-                Case OlItemType.olContactItem, OlItemType.olDistributionListItem : Return OlDefaultFolders.olFolderContacts
-                Case OlItemType.olTaskItem : Return OlDefaultFolders.olFolderTasks
-                Case OlItemType.olJournalItem : Return OlDefaultFolders.olFolderJournal
-                Case OlItemType.olNoteItem : Return OlDefaultFolders.olFolderNotes
-                Case Else : Return OlDefaultFolders.olFolderInbox
-            End Select
-        End Function
 
         Public Sub Display()
             Application.Explorers.Add(Me, OlFolderDisplayMode.olFolderDisplayNormal).Display()
@@ -362,9 +350,7 @@ Namespace Global.Microsoft.Office.Interop.Outlook
         Public Property Name As String
         Public ReadOnly Property ViewType As OlViewType
         Public ReadOnly Property SaveOption As OlViewSaveOption
-        Public Property Filter As String = ""
         Public Property XML As String = ""
-        Public ReadOnly Property Standard As Boolean
 
         ''' <summary>Shows the view in its folder.</summary>
         Public Sub Apply()
@@ -379,6 +365,7 @@ Namespace Global.Microsoft.Office.Interop.Outlook
             If Folder.Views.Current Is Me Then Folder.Views.Current = Nothing
         End Sub
 
+        ''' <summary>Resets a built-in view to Outlook's settings; the views here are the parts' own, which it leaves as they are.</summary>
         Public Sub Reset()
         End Sub
     End Class

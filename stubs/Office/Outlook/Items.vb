@@ -35,7 +35,6 @@ Namespace Global.Microsoft.Office.Interop.Outlook
         End Property
 
         Friend MustOverride ReadOnly Property DefaultMessageClass As String
-        Public MustOverride ReadOnly Property [Class] As OlObjectClass
 
         Public ReadOnly Property EntryID As String
             Get
@@ -101,14 +100,7 @@ Namespace Global.Microsoft.Office.Interop.Outlook
 
         Public Property Importance As OlImportance = OlImportance.olImportanceNormal
         Public Property CreationTime As Date
-        Public Property Saved As Boolean
         Public Property UnRead As Boolean
-
-        Public ReadOnly Property Size As Integer
-            Get
-                Return If(Subject, "").Length + If(Body, "").Length
-            End Get
-        End Property
 
         Public ReadOnly Property UserProperties As UserProperties
             Get
@@ -139,7 +131,7 @@ Namespace Global.Microsoft.Office.Interop.Outlook
 
         Public ReadOnly Property Recipients As Recipients
             Get
-                If pioRecipients Is Nothing Then pioRecipients = New Recipients()
+                If pioRecipients Is Nothing Then pioRecipients = New Recipients(Me)
                 Return pioRecipients
             End Get
         End Property
@@ -149,7 +141,6 @@ Namespace Global.Microsoft.Office.Interop.Outlook
             If Folder Is Nothing AndAlso Application IsNot Nothing Then
                 Application.Session.GetDefaultFolder(DefaultFolderType).AddItem(Me)
             End If
-            Saved = True
         End Sub
 
         Friend Overridable ReadOnly Property DefaultFolderType As OlDefaultFolders
@@ -239,11 +230,6 @@ Namespace Global.Microsoft.Office.Interop.Outlook
             Return If(userProperty Is Nothing, Nothing, userProperty.Value)
         End Function
 
-        Friend ReadOnly Property HasInspector As Boolean
-            Get
-                Return pioInspector IsNot Nothing AndAlso Not pioInspector.IsClosed
-            End Get
-        End Property
     End Class
 
     Public Class MailItem
@@ -252,12 +238,6 @@ Namespace Global.Microsoft.Office.Interop.Outlook
         Friend Overrides ReadOnly Property DefaultMessageClass As String
             Get
                 Return "IPM.Note"
-            End Get
-        End Property
-
-        Public Overrides ReadOnly Property [Class] As OlObjectClass
-            Get
-                Return OlObjectClass.olMail
             End Get
         End Property
 
@@ -306,7 +286,6 @@ Namespace Global.Microsoft.Office.Interop.Outlook
             End Set
         End Property
 
-        Public Property Sent As Boolean
         Public Property FlagStatus As OlFlagStatus
         Public Property ReadReceiptRequested As Boolean
         Public Property OriginatorDeliveryReportRequested As Boolean
@@ -314,18 +293,6 @@ Namespace Global.Microsoft.Office.Interop.Outlook
         Public Property TaskStartDate As Date = New Date(4501, 1, 1)
         Public Property TaskDueDate As Date = New Date(4501, 1, 1)
         Public Property NoAging As Boolean
-
-        Public Function Reply() As MailItem
-            Return Answer("RE: ", SenderName)
-        End Function
-
-        Public Function Forward() As MailItem
-            Return Answer("TR: ", "")
-        End Function
-
-        Private Function Answer(ByVal prefix As String, ByVal recipient As String) As MailItem
-            Return New MailItem With {.Application = Application, .Subject = prefix & Subject, .[To] = recipient, .Body = Body}
-        End Function
     End Class
 
     Public Class PostItem
@@ -337,11 +304,6 @@ Namespace Global.Microsoft.Office.Interop.Outlook
             End Get
         End Property
 
-        Public Overrides ReadOnly Property [Class] As OlObjectClass
-            Get
-                Return OlObjectClass.olPost
-            End Get
-        End Property
     End Class
 
     Public Class SharingItem
@@ -353,11 +315,6 @@ Namespace Global.Microsoft.Office.Interop.Outlook
             End Get
         End Property
 
-        Public Overrides ReadOnly Property [Class] As OlObjectClass
-            Get
-                Return OlObjectClass.olSharing
-            End Get
-        End Property
     End Class
 
     Public Class AppointmentItem
@@ -366,12 +323,6 @@ Namespace Global.Microsoft.Office.Interop.Outlook
         Friend Overrides ReadOnly Property DefaultMessageClass As String
             Get
                 Return "IPM.Appointment"
-            End Get
-        End Property
-
-        Public Overrides ReadOnly Property [Class] As OlObjectClass
-            Get
-                Return OlObjectClass.olAppointment
             End Get
         End Property
 
@@ -401,29 +352,10 @@ Namespace Global.Microsoft.Office.Interop.Outlook
             End Set
         End Property
 
-        Public Property Location As String
-            Get
-                Return CStr(GetValue("Location"))
-            End Get
-            Set(value As String)
-                Values("Location") = value
-            End Set
-        End Property
-
-        Public Property Duration As Integer
-            Get
-                Return CInt(([End] - Start).TotalMinutes)
-            End Get
-            Set(value As Integer)
-                [End] = Start.AddMinutes(value)
-            End Set
-        End Property
-
         Public Property BusyStatus As OlBusyStatus = OlBusyStatus.olBusy
         Public Property ReminderSet As Boolean
         Public Property MeetingStatus As OlMeetingStatus
         Public Property RecurrenceState As OlRecurrenceState
-        Public Property Organizer As String
 
     End Class
 
@@ -433,12 +365,6 @@ Namespace Global.Microsoft.Office.Interop.Outlook
         Friend Overrides ReadOnly Property DefaultMessageClass As String
             Get
                 Return "IPM.Contact"
-            End Get
-        End Property
-
-        Public Overrides ReadOnly Property [Class] As OlObjectClass
-            Get
-                Return OlObjectClass.olContact
             End Get
         End Property
 
@@ -556,12 +482,6 @@ Namespace Global.Microsoft.Office.Interop.Outlook
             End Set
         End Property
 
-        Public Function ForwardAsVcard() As MailItem
-            Dim mail As New MailItem With {.Application = Application, .Subject = FullName}
-            mail.Attachments.Add(FullName & ".vcf")
-            Return mail
-        End Function
-
     End Class
 
     Public Class DistListItem
@@ -572,12 +492,6 @@ Namespace Global.Microsoft.Office.Interop.Outlook
         Friend Overrides ReadOnly Property DefaultMessageClass As String
             Get
                 Return "IPM.DistList"
-            End Get
-        End Property
-
-        Public Overrides ReadOnly Property [Class] As OlObjectClass
-            Get
-                Return OlObjectClass.olDistributionList
             End Get
         End Property
 
@@ -612,12 +526,6 @@ Namespace Global.Microsoft.Office.Interop.Outlook
             End Get
         End Property
 
-        Public Overrides ReadOnly Property [Class] As OlObjectClass
-            Get
-                Return OlObjectClass.olTask
-            End Get
-        End Property
-
         Friend Overrides ReadOnly Property DefaultFolderType As OlDefaultFolders
             Get
                 Return OlDefaultFolders.olFolderTasks
@@ -626,9 +534,7 @@ Namespace Global.Microsoft.Office.Interop.Outlook
 
         Public Property StartDate As Date = New Date(4501, 1, 1)
         Public Property DueDate As Date = New Date(4501, 1, 1)
-        Public Property Complete As Boolean
         Public Property ReminderSet As Boolean
-        Public Property Status As Integer
 
     End Class
 
@@ -645,21 +551,12 @@ Namespace Global.Microsoft.Office.Interop.Outlook
             End Get
         End Property
 
-        Public Overrides ReadOnly Property [Class] As OlObjectClass
-            Get
-                Return OlObjectClass.olNote
-            End Get
-        End Property
-
         Friend Overrides ReadOnly Property DefaultFolderType As OlDefaultFolders
             Get
                 Return OlDefaultFolders.olFolderNotes
             End Get
         End Property
 
-        Public Property Color As Integer
-        Public Property Left As Integer
-        Public Property Top As Integer
     End Class
 
     Public Class JournalItem
@@ -671,12 +568,6 @@ Namespace Global.Microsoft.Office.Interop.Outlook
             End Get
         End Property
 
-        Public Overrides ReadOnly Property [Class] As OlObjectClass
-            Get
-                Return OlObjectClass.olJournal
-            End Get
-        End Property
-
         Friend Overrides ReadOnly Property DefaultFolderType As OlDefaultFolders
             Get
                 Return OlDefaultFolders.olFolderJournal
@@ -685,7 +576,6 @@ Namespace Global.Microsoft.Office.Interop.Outlook
 
         Public Property Type As String = "Phone call"
         Public Property Start As Date = Date.Now
-        Public Property Duration As Integer
         Public Property CompanyName As String
     End Class
 
@@ -716,7 +606,7 @@ Namespace Global.Microsoft.Office.Interop.Outlook
         Public Function Add(ByVal name As String, ByVal type As OlUserPropertyType, Optional ByVal addToFolderFields As Object = Nothing, Optional ByVal displayFormat As Object = Nothing) As UserProperty
             Dim found As UserProperty = Find(name)
             If found IsNot Nothing Then Return found
-            Dim created As New UserProperty(name, type)
+            Dim created As New UserProperty(name, type) With {.Owner = pioList}
             pioList.Add(created)
             Return created
         End Function
@@ -743,8 +633,12 @@ Namespace Global.Microsoft.Office.Interop.Outlook
         Public ReadOnly Property Name As String
         Public ReadOnly Property Type As OlUserPropertyType
         Public Property Value As Object
+        ''' <summary>The item's properties that hold this one.</summary>
+        Friend Owner As List(Of UserProperty)
 
+        ''' <summary>Removes the property from its item.</summary>
         Public Sub Delete()
+            Owner.Remove(Me)
         End Sub
     End Class
 
@@ -837,7 +731,12 @@ Namespace Global.Microsoft.Office.Interop.Outlook
     Public Class Recipients
         Implements IEnumerable
 
+        Private ReadOnly pioItem As OutlookItem
         Private ReadOnly pioList As New List(Of Recipient)
+
+        Friend Sub New(ByVal item As OutlookItem)
+            pioItem = item
+        End Sub
 
         Public ReadOnly Property Count As Integer
             Get
@@ -857,8 +756,24 @@ Namespace Global.Microsoft.Office.Interop.Outlook
             Return created
         End Function
 
+        ''' <summary>
+        ''' Resolves each recipient as Outlook does: an SMTP address always, a name when a contact of that
+        ''' name is in the mailbox (the recipient takes its address); True when every recipient is resolved.
+        ''' </summary>
         Public Function ResolveAll() As Boolean
-            Return True
+            Dim contacts As New List(Of ContactItem)
+            If pioItem.Session IsNot Nothing Then contacts.AddRange(pioItem.Session.DefaultStore.AllFolders().SelectMany(Function(f) f.ItemList).OfType(Of ContactItem)())
+            Dim all As Boolean = True
+            For Each recipient As Recipient In pioList
+                If recipient.Address.Contains("@") Then Continue For
+                Dim contact As ContactItem = contacts.FirstOrDefault(Function(c) String.Equals(c.FullName, recipient.Name, StringComparison.OrdinalIgnoreCase))
+                If contact Is Nothing Then
+                    all = False
+                Else
+                    recipient.Address = contact.Email1Address
+                End If
+            Next
+            Return all
         End Function
 
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
@@ -870,16 +785,6 @@ Namespace Global.Microsoft.Office.Interop.Outlook
         Public Property Name As String
         Public Property Address As String
         Public Property Type As Integer = OlMeetingRecipientType.olRequired
-
-        Public ReadOnly Property Resolved As Boolean
-            Get
-                Return True
-            End Get
-        End Property
-
-        Public Function Resolve() As Boolean
-            Return True
-        End Function
     End Class
 
 End Namespace

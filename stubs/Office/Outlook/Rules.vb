@@ -54,9 +54,6 @@ Namespace Global.Microsoft.Office.Interop.Outlook
         Public ReadOnly Property Actions As New RuleActions()
         Public ReadOnly Property Conditions As New RuleConditions()
         Public ReadOnly Property Exceptions As New RuleConditions()
-
-        Public Sub Execute(Optional ByVal showProgress As Object = Nothing, Optional ByVal folder As Object = Nothing, Optional ByVal includeSubfolders As Object = Nothing, Optional ByVal ruleExecuteOption As Object = Nothing)
-        End Sub
     End Class
 
     Public Class RuleActions
@@ -90,20 +87,17 @@ Namespace Global.Microsoft.Office.Interop.Outlook
         Private ReadOnly pioModules As New Dictionary(Of OlNavigationModuleType, NavigationModule)
 
         Public Function GetNavigationModule(ByVal moduleType As OlNavigationModuleType) As NavigationModule
-            If Not pioModules.ContainsKey(moduleType) Then pioModules(moduleType) = New NavigationModule(moduleType)
+            If Not pioModules.ContainsKey(moduleType) Then pioModules(moduleType) = New NavigationModule()
             Return pioModules(moduleType)
         End Function
     End Class
 
     Public Class NavigationModule
-        Friend Sub New(ByVal moduleType As OlNavigationModuleType)
-            NavigationModuleType = moduleType
+        Friend Sub New()
             NavigationGroups = New NavigationGroups()
         End Sub
 
-        Public ReadOnly Property NavigationModuleType As OlNavigationModuleType
         Public ReadOnly Property NavigationGroups As NavigationGroups
-        Public Property Visible As Boolean = True
     End Class
 
     Public Class NavigationGroups

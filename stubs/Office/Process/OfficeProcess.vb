@@ -20,11 +20,18 @@ Public Module OfficeProcess
         Return 0
     End Function
 
-    ''' <summary>The keys Office writes for the user on its first run: the application's key (Word's WordName) and the template folders.</summary>
+    ''' <summary>
+    ''' The keys Office writes for the user on its first run: the application's key (Word's WordName,
+    ''' Outlook's DefaultProfile when it has none), the template folders, and the user's name when unset.
+    ''' </summary>
     Private Sub WriteFirstRunKeys(ByVal application As String, ByVal version As String)
         Dim office As String = "Software\Microsoft\Office\" & version & "\"
         Using key As RegistryKey = Registry.CurrentUser.CreateSubKey(office & application)
             If application = "Word" Then key.SetValue("WordName", "Microsoft Word")
+            If application = "Outlook" AndAlso key.GetValue("DefaultProfile") Is Nothing Then key.SetValue("DefaultProfile", "Outlook")
+        End Using
+        Using key As RegistryKey = Registry.CurrentUser.CreateSubKey("Software\Microsoft\Office\Common\UserInfo")
+            If key.GetValue("UserName") Is Nothing Then key.SetValue("UserName", Environment.UserName)
         End Using
         Using key As RegistryKey = Registry.CurrentUser.CreateSubKey(office & "Common\General")
             key.SetValue("Templates", "Templates")

@@ -723,9 +723,6 @@ Namespace Global.Microsoft.Office.Interop.Outlook
         Public Sub SaveAsFile(ByVal path As String)
             If AttachedItem IsNot Nothing Then AttachedItem.SaveAs(path) Else File.WriteAllText(path, "")
         End Sub
-
-        Public Sub Delete()
-        End Sub
     End Class
 
     Public Class Recipients

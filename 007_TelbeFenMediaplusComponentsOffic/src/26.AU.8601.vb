@@ -447,7 +447,7 @@ Friend Class AU2x8601
             If objReadyState.ReadyState <> ReadyState.enuReadyState.Ok Then
 
                 ' on test si le programme du stagiaire a été enregistré sous le bon nom et donc affiché dans l'onglet fichiers ouverts du poste stagiaire
-                If objReadyState.ReadyState = ReadyState.enuReadyState.Ko Then
+                If objReadyState.ReadyState = ReadyState.enuReadyState.None Then
 
                     ' on test si le programme du stagiaire est toujours présent dans le poste stagiaire, s'il a été effacer ou enregistrer dans un autre dossier 
                     ' ou même sous un autre nom, le test n'est pas validé

@@ -407,7 +407,7 @@ Class AU2x8304
             ' presentation settings are not.
             If eTat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Si l'utilisateur refuse de fermer Powerpoint
-                If eTat.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If eTat.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim closeState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If Not closeState.ReadyState = 1 Then
                         Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")

@@ -410,7 +410,7 @@ Friend Class AU2x8105
             ' the files in the working and template folders are closed first. If that close fails,
             ' its state is returned and the application settings are not restored either.
             If objReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                If objReturn.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If objReturn.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim objReturnTest As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If objReturnTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")

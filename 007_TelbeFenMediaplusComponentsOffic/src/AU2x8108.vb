@@ -350,7 +350,7 @@ Friend Class AU2x8108
 				' Files in the working and template folders are closed only when the state is
 				' CLOSED. Any other state that is not ENABLED skips closing but still restores
 				' the application parameters below.
-				If (result.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko) Then
+				If (result.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None) Then
 					'ferme tous les fichiers des dossiers Jalralor
 					Dim closeResult As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), MyBase.Resources)
 

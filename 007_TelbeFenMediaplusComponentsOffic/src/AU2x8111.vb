@@ -394,7 +394,7 @@ Friend Class AU2x8111
                    ' A process-kill failure leaves files open in the course folders, so those
                    ' files are closed before anything else. If that close fails, its state is
                    ' returned instead of the original one.
-                   If returnedReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                   If returnedReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                        Dim readyState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                        If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                            Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -375,7 +375,7 @@ Friend Class AU2x8114
             ' On a non-OK state, application settings and dictionaries are still restored
             ' before that state is returned. RE_INIT also closes the working folders first.
             If Not readystateRet.ReadyState = ReadyState.EnuReadyState.Ok Then
-                If readystateRet.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If readystateRet.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim assignedUnitState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(resources), Paths.TemplateFolder(resources), resources)
                     ' If closing files fails on the RE_INIT path, the method returns before
                     ' application settings and dictionaries are restored.

@@ -455,7 +455,7 @@ Friend Class AU2x8116
             If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' If a tool id launched, available actions have to be tried before raising any exception
-                If result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
 
                     ' Close jalralor files
                     result = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)

@@ -326,7 +326,7 @@ Class AU2x8118
                 ' Only ErrorType1 closes the files in the working and template folders first.
                 ' Other non-Ok states skip that and go straight to restoring the application
                 ' settings.
-                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim tempState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If tempState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")

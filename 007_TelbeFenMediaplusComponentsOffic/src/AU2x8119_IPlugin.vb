@@ -449,7 +449,7 @@ Partial Friend Class AU2x8119
             If (rdytReady.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 'Si c'est un nothingready, test si un fichier du Powerpoint n'est pas toujours ouvert, 
                 'ce contrôle comble un bug de powerpoint dans se cas
-                If (rdytReady.ReadyState = ReadyState.EnuReadyState.Ko) Then
+                If (rdytReady.ReadyState = ReadyState.EnuReadyState.None) Then
                     Dim rdystResult As ReadyState
 
                     'Ferme tous les fichiers de Powerpoint Ouvert

@@ -342,7 +342,7 @@ Friend Class AU2x8120
             If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only on TestFailed are the files in the JALRALOR folders closed. Every non-Ready
                 ' state then restores the application settings, but not the presentation settings.
-                If ready.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If ready.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     'on ferme tous les fichiers des dossiers JALRALOR
                     Dim ready2 = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
                     If ready2.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then

@@ -367,7 +367,7 @@ Friend Class AU2x8121
                 ' Files are closed only for the two cancel states. Application settings are
                 ' restored for every non-OK state, but presentation settings are not restored
                 ' on this path.
-                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain OrElse state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.CancelWithComment Then
+                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None OrElse state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.CancelWithComment Then
                     Dim res As AssignedUnit.ReadyState = TestComplete_c.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -590,7 +590,7 @@ Class AU2x8201
 
             ' Choice of handling errors
             If readyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
-                If readyState.ReadyState = AssignedUnit.ReadyState.enuReadyState.Ko Then
+                If readyState.ReadyState = AssignedUnit.ReadyState.enuReadyState.None Then
 
                     ' Only a Ko result closes all files in the working folders here. Any other
                     ' non-Ok state skips the closing, restores the application settings and

@@ -574,7 +574,7 @@ End Property
                 '------------------------------------------------------------------------------------------
                 ' Cas où le Test Com. n'a pas fonctionné
                 '------------------------------------------------------------------------------------------
-                If (r1.ReadyState = AssignedUnit.ReadyState.enuReadyState.Ko) Then
+                If (r1.ReadyState = AssignedUnit.ReadyState.enuReadyState.None) Then
                     ' s'il on rate la forme de validation on ferme rapidement le document avec les fichier jalralor
                     Dim r As AssignedUnit.ReadyState
                     ' If closing fails, its state is returned instead of r1, and

@@ -392,7 +392,7 @@ Friend Class AU2x8203
       ' files in the working and template folders are closed first, and a failure there is
       ' returned instead.
       If rs.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
-        If rs.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+        If rs.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
           Dim closeState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
           If closeState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
             Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")

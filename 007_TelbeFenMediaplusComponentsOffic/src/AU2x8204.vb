@@ -385,7 +385,7 @@ Class AU2x8204
 			' restored.
 			If clsReadyState.ReadyState <> Plugin.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				' If Context is Content, Architecture, Application
-				If clsReadyState.ReadyState = Plugin.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+				If clsReadyState.ReadyState = Plugin.AssignedUnit.ReadyState.EnuReadyState.None Then
 					clsReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
 					If clsReadyState.ReadyState <> Plugin.AssignedUnit.ReadyState.EnuReadyState.Ok Then Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete") : Return clsReadyState
 				End If

@@ -471,13 +471,13 @@ Friend Class AU2x8206
             ' cleanup below. ko restores application settings only and returns without closing
             ' anything. Any other state falls through.
             Select Case ready.ReadyState
-            Case Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko
+            Case Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None
                 ready = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                 If ready.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     Tools.Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
                     Return ready
                 End If
-            Case Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko
+            Case Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction
                 My.Component.TestComplete.RestoreParamApplication(userParameters)
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return ready

@@ -464,7 +464,7 @@ Friend Class AU2x8211
 
                 ' Only Fail closes the files in the Jalralor folders. Any other non-Ok state
                 ' returns after restoring only the application settings.
-                If result.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If result.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim fermetureManageableFiles As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If fermetureManageableFiles.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")

@@ -435,7 +435,7 @@ Friend Class AU2x8212
                     ' Only FatalError closes the files in the working and template folders
                     ' before returning, while other states return straight after restoring
                     ' settings.
-                    Case AssignedUnit.ReadyState.EnuReadyState.Ko
+                    Case AssignedUnit.ReadyState.EnuReadyState.None
 
                         'Certaines fenetres bloquantes on été fermées
                         'Fermer les fichiers exécutés (instruction spécifique)

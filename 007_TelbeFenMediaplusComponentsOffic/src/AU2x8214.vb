@@ -470,7 +470,7 @@ Friend Class AU2x8214
             If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only a Failed state closes the folder files here. If that closing fails, the
                 ' early return skips restoring the application settings.
-                If oReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If oReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim oReadyStateClose As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources),
                                                                                    Paths.TemplateFolder(Resources),
                                                                                    Resources)

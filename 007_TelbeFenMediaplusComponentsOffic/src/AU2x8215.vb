@@ -496,7 +496,7 @@ Friend Class AU2x8215
                 ' Only a Fail state closes the files in the work folders. Any other non-Ok
                 ' state skips straight to restoring application settings. If closing fails,
                 ' application settings are not restored before returning.
-                If (etat.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko) Then
+                If (etat.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None) Then
 
                     Dim closeState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If (closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then

@@ -388,7 +388,7 @@ Friend Class AU2x8305
                 ' When the application is reported as ApplicationKO, files in the working and
                 ' template folders are closed first. A non-OK result from that step is
                 ' returned instead of the original state.
-                If (steReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko) Then
+                If (steReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None) Then
                     Dim steReadyState2 As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If (steReadyState2.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                         Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")

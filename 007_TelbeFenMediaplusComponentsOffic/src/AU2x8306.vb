@@ -374,7 +374,7 @@ Friend Class AU2x8306
             ' On a failed cleanup, application settings are still restored before returning.
             ' Presentation settings are not restored on this path.
             If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
-                If result.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If result.ReadyState = ReadyState.EnuReadyState.None Then
                     ' Only NotReady triggers closing the folder files. Any other failing state
                     ' goes straight to restoring application settings.
                     result = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), _

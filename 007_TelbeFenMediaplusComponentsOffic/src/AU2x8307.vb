@@ -422,7 +422,7 @@ Friend Class AU2x8307
             Dim readyStateReturned As Component_Assigned_Unit.ReadyState = My.Component.TestComplete.CommonTasks(Me.Resources)
 
             If (readyStateReturned.ReadyState <> Component_Assigned_Unit.ReadyState.EnuReadyState.Ok) Then
-                If (readyStateReturned.ReadyState = Component_Assigned_Unit.ReadyState.EnuReadyState.Ko) Then
+                If (readyStateReturned.ReadyState = Component_Assigned_Unit.ReadyState.EnuReadyState.None) Then
 
                     ' On a Warning, the files in the warning and template folders are closed
                     ' first. If that fails, its own state is returned and the saved parameters

@@ -348,7 +348,7 @@ Class AU2x8308
                 ' When CommonTasks asks for RetestApplicationAndParams, the working files are
                 ' closed first. If closing fails, that state is returned and the application
                 ' parameters are not restored.
-                If _ReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If _ReadyState.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim _closeReadyState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If _closeReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -388,7 +388,7 @@ Friend Class AU2x8309
                 ' When CommonTasks returns Initilialization, files in the work and template
                 ' folders are closed and the application parameters are restored. Presentation
                 ' parameters are not restored on this path.
-                If lReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then 'Dossier employé non trouvé
+                If lReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then 'Dossier employé non trouvé
                     Dim ValState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
                     If ValState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -452,7 +452,7 @@ Friend Class AU2x8311
                 ' On Ko the working folders are closed before settings are restored. On any
                 ' other non-Ok state they are left open and only the application settings are
                 ' restored.
-                If result.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If result.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim res As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If res.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -358,7 +358,7 @@ Friend Class AU2x8312
                 ' Only NotReady closes the open files first. Any non-Ready result still restores
                 ' application settings and returns that result, and RestoreParamPresentation is
                 ' not called on this path.
-                If res.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If res.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     res = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")

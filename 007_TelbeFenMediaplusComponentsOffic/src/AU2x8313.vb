@@ -581,7 +581,7 @@ Friend Class AU2x8313
             If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only FinalizeAndStop closes every file before leaving. Other non-Ok states
                 ' just restore the application settings and return.
-                If returnState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If returnState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
 
                     ' Erreur fil rouge
                     ' On ferme tout

@@ -588,7 +588,7 @@ Friend Class AU2x8316
                 ' restored or closed here. Only the No state first closes the files in the
                 ' working and template folders. In both cases the application settings are
                 ' restored and CommonTasks' state is returned.
-                If returnState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If returnState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
 
                     returnState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
 

@@ -416,10 +416,10 @@ Friend Class AU2x8317
             Dim local_readystate1 As AssignedUnit.ReadyState
             local_readystate1 = My.Component.TestComplete.CommonTasks(Me.Resources)
             If (local_readystate1.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
-                ' EnuReadyState.Ko still closes working files and restores application parameters
+                ' EnuReadyState.None still closes working files and restores application parameters
                 ' before returning. Any other non-Ok state only restores parameters and returns
                 ' without closing files.
-                If (local_readystate1.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko) Then
+                If (local_readystate1.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None) Then
                     'Close all working files in the application folders
                     Dim locall_readystate2 As AssignedUnit.ReadyState
                     locall_readystate2 = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
@@ -432,7 +432,7 @@ Friend Class AU2x8317
                 'Restore application params
                 My.Component.TestComplete.RestoreParamApplication(Me.savedUserParameters)
 
-                'EnuReadyState.Ko is for a Training Module that needs to be testcompleted only once 
+                'EnuReadyState.None is for a Training Module that needs to be testcompleted only once 
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return local_readystate1
             End If

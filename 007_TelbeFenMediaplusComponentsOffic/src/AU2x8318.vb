@@ -477,8 +477,8 @@ Friend Class AU2x8318
 
             ' If CommonTasks is not Ready, the normal closing sequence below is skipped.
             If ras.ReadyState <> ReadyState.EnuReadyState.Ok Then
-                If ras.ReadyState = ReadyState.EnuReadyState.Ko Then
-                    ' The Ko state alone first closes every file in the working and template
+                If ras.ReadyState = ReadyState.EnuReadyState.None Then
+                    ' The None state alone first closes every file in the working and template
                     ' folders. A failure there is returned before the user configuration is
                     ' restored.
                     Dim ras2 As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)

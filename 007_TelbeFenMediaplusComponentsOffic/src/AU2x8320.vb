@@ -378,7 +378,7 @@ Friend Class AU2x8320
                 ' On Cancel the folder files are closed before returning. In every non-Ok case
                 ' only the application parameters are restored, and the presentation parameters
                 ' are not.
-                If State.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If State.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
 
                     ' The close uses the destination and template folders so that files left open
                     ' by a cancelled test do not remain after the unit.

@@ -353,7 +353,7 @@ Friend Class AU2x8321
             Dim rsReturn As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Resources)
 
             If rsReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                If rsReturn.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If rsReturn.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     rsReturn = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources),
                                                                                    Paths.TemplateFolder(Resources),
                                                                                    Resources)

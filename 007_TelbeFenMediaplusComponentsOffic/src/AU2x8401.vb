@@ -337,7 +337,7 @@ Friend Class AU2x8401
             ' TestCompleteError. Application settings are then restored unless that close also
             ' fails. Presentation settings are not restored on this path.
             If readyTaskResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                If readyTaskResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If readyTaskResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     readyTaskResult = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If readyTaskResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")

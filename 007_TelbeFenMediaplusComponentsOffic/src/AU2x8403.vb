@@ -590,7 +590,7 @@ Friend Class AU2x8403
             '****** (1) Common Tasks  
             returnReady = My.Component.TestComplete.CommonTasks(Resources)
             If returnReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                If returnReady.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If returnReady.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     ' Only a Fail result closes the files left in the working and template
                     ' folders before the parameters are restored. Other non-Ok states skip
                     ' that step.

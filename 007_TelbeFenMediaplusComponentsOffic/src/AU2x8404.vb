@@ -430,7 +430,7 @@ Friend Class AU2x8404
                 ' When the common tasks report Failed, the files in the working and template
                 ' folders are closed before the settings are restored. Any other state that is
                 ' not Ok skips the close.
-                If ReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If ReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
 
                     Dim CloseReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(MyBase.Resources), Me.Paths.TemplateFolder(MyBase.Resources), MyBase.Resources)
 

@@ -325,7 +325,7 @@ Friend Class AU2x8412
         Try
             Dim OReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Resources)
             If OReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                If OReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If OReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     ' After a test error, all files in the working and template folders are closed
                     ' first. If that close fails, its state is returned at once and the
                     ' application settings are not restored.

@@ -488,7 +488,7 @@ Friend Class AU2x8415
                    ' On FAIL, files in the working and template folders are closed before the
                    ' application settings are restored. If that close does not return YES, its
                    ' state is returned and the settings are not restored.
-                   If ReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                   If ReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                        Dim closeState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                        If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                            Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -382,7 +382,7 @@ Friend Class AU2x8501
             Dim ReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Resources)
 
             If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                If (ReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko) Then
+                If (ReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None) Then
                     ' On InvalidCritical, all files in the Jalralor folders are closed first.
                     ' If that fails, its state is returned at once and the application
                     ' settings are not restored.

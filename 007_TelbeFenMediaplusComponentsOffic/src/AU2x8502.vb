@@ -489,7 +489,7 @@ Friend Class AU2x8502
 				' fails, the method returns without restoring application parameters. On every
 				' other non-READY path, only application parameters are restored before
 				' returning.
-				If r.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+				If r.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
 					r = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
 					If r.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 						Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")

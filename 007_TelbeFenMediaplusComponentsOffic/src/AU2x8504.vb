@@ -413,7 +413,7 @@ Friend Class AU2x8504
             If returnTestComplete.ReadyState <> ReadyState.EnuReadyState.Ok Then
 
                 ' fermeture des fichiers en mode caché 
-                If returnTestComplete.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If returnTestComplete.ReadyState = ReadyState.EnuReadyState.None Then
                     ' Files left open in the working and template folders are closed only when the
                     ' common checks return a warning. Any other non-ready state goes straight to
                     ' restoring the application settings.

@@ -370,7 +370,7 @@ Class AU2x8506
       ' settings are then restored and the non-Ready state is returned. Presentation settings
       ' are not restored on this path.
       If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
-        If oReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
+        If oReadyState.ReadyState = ReadyState.EnuReadyState.None Then
           ' On ferme tous les classeurs ouvert sur le client JALRALOR
           oReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
           If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then

@@ -421,7 +421,7 @@ Friend Class AU2x8507
             ' fails, in which case the method returns before restoring them.
             Dim oRs As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Resources)
             If oRs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                If oRs.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If oRs.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim oRsClose As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If oRsClose.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")

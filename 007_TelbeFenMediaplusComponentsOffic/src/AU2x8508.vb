@@ -439,7 +439,7 @@ Friend Class AU2x8508
                     ' closed first. On any other failure, application settings are still restored
                     ' before returning. If that close fails, the method returns before the
                     ' restore.
-                    If _readyState.ReadyState = ReadyState.EnuReadyState.Ko Then
+                    If _readyState.ReadyState = ReadyState.EnuReadyState.None Then
                         'S'il existe un document JalralorPres
                         Dim closeReadyState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Resources), Me.Paths.TemplateFolder(Resources), Resources)
                         Select Case closeReadyState.ReadyState

@@ -447,7 +447,7 @@ Friend Class AU2x8510
             If steReturnEvent.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 '-	Si presentation cachée
-                If steReturnEvent.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If steReturnEvent.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
 
                     '-	On ferme les documents ouverts
                     Dim irs As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources),

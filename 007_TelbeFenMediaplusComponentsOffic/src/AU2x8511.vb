@@ -533,7 +533,7 @@ Class AU2x8511
                 ' When the application itself is reported down, only the files in the folders
                 ' are closed and the application settings restored; presentation settings and
                 ' the working file are skipped on this path.
-                If oReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If oReadyState.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim oCloseReadyState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     ' A failure here returns before RestoreParamApplication, so application
                     ' settings stay unrestored on that path.

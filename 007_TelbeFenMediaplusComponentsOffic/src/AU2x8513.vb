@@ -400,7 +400,7 @@ Friend Class AU2x8513
 			' On the not-ready path, files in the folders are closed only for ITEM_NOT_READY.
 			' Application settings are restored for every not-ready state before returning.
 			If initStatus.ReadyState <> ReadyState.EnuReadyState.Ok Then
-				If initStatus.ReadyState = ReadyState.EnuReadyState.Ko Then
+				If initStatus.ReadyState = ReadyState.EnuReadyState.None Then
 					Dim initStatusTmp As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
 
 					initStatusTmp = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)

@@ -518,7 +518,7 @@ Friend Class AU2x8515
                 ' In the waiting state the files in the working and template folders are
                 ' closed first; if that fails its result is returned and application settings
                 ' are not restored.
-                If result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim resultTemp As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If resultTemp.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 

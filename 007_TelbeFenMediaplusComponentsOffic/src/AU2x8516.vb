@@ -822,7 +822,7 @@ Class AU2x8516
                 ' state closes the files in the Jalralor folders, but application parameters
                 ' are restored in either case before returning. RestoreParamPresentation and
                 ' CloseWorkingFile are not reached on this path.
-                If ret.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If ret.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
 
                     ret = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(MyBase.Resources), Paths.TemplateFolder(MyBase.Resources), MyBase.Resources)
 

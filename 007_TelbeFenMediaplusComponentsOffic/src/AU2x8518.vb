@@ -537,7 +537,7 @@ Friend Class AU2x8518
                 ' A Help state means files other than the templates are open. Those files are
                 ' closed, the application settings are restored, and the original Help state
                 ' is returned. The presentation settings are not restored on this branch.
-                If ipiReadyState.ReadyState = AssignedUnit.ReadyState.enuReadyState.Ok Then
+                If ipiReadyState.ReadyState = AssignedUnit.ReadyState.enuReadyState.None Then
                     'IF a Help message was returned by the verification function it means that the user has other files open other than files corresponding to templates. Close them.
                     Dim IpiReadyStateOverload As AssignedUnit.ReadyState
                     ' A failure here returns before RestoreParamApplication, so the

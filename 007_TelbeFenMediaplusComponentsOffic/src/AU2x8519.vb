@@ -455,7 +455,7 @@ Friend Class AU2x8519
             myReadyState = My.Component.TestComplete.CommonTasks(Me.Resources)
             If myReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' On anticipe la cloture des livres apprenants (mais seulement si on n'a pas d'erreur lors de CommonTask
-                If myReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
+                If myReadyState.ReadyState = ReadyState.EnuReadyState.None Then
                     ' Cloture des livres apprenants et à la racine du dossier fichier
                     closeReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If closeReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then

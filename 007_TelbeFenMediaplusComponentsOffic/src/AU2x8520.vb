@@ -486,7 +486,7 @@ Class AU2x8520
                 ' On a save failure, the working and template folders are cleared before the
                 ' application settings are restored. If clearing fails, the method returns before
                 ' RestoreParamApplication runs.
-                If rslt.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If rslt.ReadyState = ReadyState.EnuReadyState.None Then
                     'End tasks
                     Dim rsltClose = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Resources), Me.Paths.TemplateFolder(Resources), Resources)
                     If rsltClose.ReadyState <> ReadyState.EnuReadyState.Ok Then

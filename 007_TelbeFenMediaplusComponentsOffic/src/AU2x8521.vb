@@ -584,7 +584,7 @@ Class AU2x8521
             If TestCompleteCommonTask.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' Si l'application est fermée
-                If TestCompleteCommonTask.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If TestCompleteCommonTask.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
 
                     Dim CloseAllFilesInJalralorFoldersCommonTask As AssignedUnit.ReadyState
 

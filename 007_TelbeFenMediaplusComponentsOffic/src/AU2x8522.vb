@@ -334,7 +334,7 @@ Friend Class AU2x8522
             ' trainee's settings are not left changed.
             If returnState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 'Fermeture des fichiers ouverts pendant le test, si le test était interrompu par un sendreponse
-                If returnState.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If returnState.ReadyState = ReadyState.EnuReadyState.None Then
                     'Fermer tous les fichiers qui sont ouverts dans la classe
                     Dim returnStateFiles As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If returnStateFiles.ReadyState <> ReadyState.EnuReadyState.Ok Then

@@ -379,7 +379,7 @@ Friend Class AU2x8523
                 ' A Warning closes the files in the instance and template folders before
                 ' returning. Any other non-Ok state skips that step. Both paths restore only the
                 ' application parameters and return the state unchanged.
-                If resultTestComplete.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If resultTestComplete.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
 
                     Dim resultCloseFiles As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If Not resultCloseFiles.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then

@@ -382,7 +382,7 @@ Friend Class AU2x8524
             If testCompleteState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On KO the exercise files are closed before the application settings are
                 ' restored. Other non-OK states only restore the settings and return.
-                If testCompleteState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If testCompleteState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim closeState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         'Trace debug

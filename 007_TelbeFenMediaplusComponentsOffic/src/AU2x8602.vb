@@ -453,7 +453,7 @@ Friend Class AU2x8602
                 ' On NotApplicable, files in the user and template folders are still closed. On
                 ' every non-ready result, only the application parameters are restored before
                 ' returning; presentation parameters are not.
-                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
 
                     ' A non-ready result here is returned before RestoreParamApplication runs.
                     Dim st As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)

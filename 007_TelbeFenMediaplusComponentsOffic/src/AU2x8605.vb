@@ -405,7 +405,7 @@ Friend Class AU2x8605
 			' template folders are closed first only when that state is No.
 			If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
 
-				If oReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
+				If oReadyState.ReadyState = ReadyState.EnuReadyState.None Then
 					oReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
 					If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
 						Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")

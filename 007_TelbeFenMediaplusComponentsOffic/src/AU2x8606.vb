@@ -349,7 +349,7 @@ Friend Class AU2x8606
             ' When CommonTasks asks to stop, files are closed only for Break. For any non-Ok
             ' state, the learner's application settings are restored before returning.
             If Resultat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                If Resultat.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If Resultat.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim oResultat As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If oResultat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")

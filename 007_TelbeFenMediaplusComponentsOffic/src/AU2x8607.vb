@@ -423,7 +423,7 @@ Class AU2x8607
                 ' Only a KoErrorAU result closes every file in the working folders before the
                 ' settings are restored. Other non-Ok states skip the closing and go straight
                 ' to the restore.
-                If CommonTasksResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If CommonTasksResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim CloseAllFilesResult As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Resources), Me.Paths.TemplateFolder(Resources), Me.Resources)
                     If CloseAllFilesResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")

@@ -340,7 +340,7 @@ Friend Class AU2x8609
             etat = My.Component.TestComplete.CommonTasks(Me.Resources)
             If etat.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 'On vérifie si on n'est pas dans un cas degradée
-                If etat.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If etat.ReadyState = ReadyState.EnuReadyState.None Then
                     ' When CommonTasks reports No, the files in the working and template folders
                     ' are closed first. If that closing fails, its own state is returned so the
                     ' learner sees the closing error, and the application settings are left

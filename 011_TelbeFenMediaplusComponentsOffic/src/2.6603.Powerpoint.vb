@@ -400,7 +400,7 @@ Friend Class AU2x6603
 
                 ' teste l'etat de la forme avant de passer à la fermeture 
                 ' de tous les fichiers du repertoire template
-                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim stateCloseAllFiles = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If stateCloseAllFiles.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -387,7 +387,7 @@ Friend Class AU2x6101
             ' If that closing fails, its state is returned and the user parameters are not
             ' restored.
             If RsltForPreTFct.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                If RsltForPreTFct.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If RsltForPreTFct.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     RsltForCloseFct = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If RsltForCloseFct.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         'Fermeture de la pile des appels

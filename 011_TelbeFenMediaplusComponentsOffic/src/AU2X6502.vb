@@ -434,7 +434,7 @@ Friend Class AU2x6502 : Inherits AssignedUnitModel
                 ' On a UserException the Jalralor folders are closed first, and only
                 ' application settings are restored. Presentation settings and the working
                 ' file steps below are skipped on this path.
-                If stateReady.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If stateReady.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim ready As Client.Plugin.Base.AssignedUnit.ReadyState
 
                     ready = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)

@@ -262,7 +262,7 @@ Friend Class AU2x6102
             If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' Only NotReady closes the files in the course folders first. Every non-ready
                 ' state still restores the learner's application settings before returning.
-                If state.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If state.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim closeState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If closeState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")

@@ -264,7 +264,7 @@ Friend Class AU2x6103
             ' On every such path the application settings are restored and the original state is
             ' returned. The presentation settings are not restored on this path.
             If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                If returnState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If returnState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim returnStateCloseFiles As AssignedUnit.ReadyState
                     returnStateCloseFiles = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If returnStateCloseFiles.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete") : Return returnStateCloseFiles

@@ -315,7 +315,7 @@ Friend Class AU2x6104
                 ' Only a NotReady state triggers closing every file in the working and
                 ' template folders. Any other non-Ready state skips that step. Both paths
                 ' still restore the application parameters before returning.
-                If rdyReady.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If rdyReady.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim rdyReadyReturn As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If rdyReadyReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")

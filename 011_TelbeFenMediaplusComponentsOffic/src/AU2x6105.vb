@@ -514,7 +514,7 @@ Friend Class AU2x6105
 
                 ' Only a Failed state closes the files in the folders. Any other non-Ok state
                 ' goes straight to restoring the application parameters.
-                If (oCurrState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko) Then
+                If (oCurrState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None) Then
 
                     oCurrState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If oCurrState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then

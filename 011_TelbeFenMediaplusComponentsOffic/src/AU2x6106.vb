@@ -369,7 +369,7 @@ Friend Class AU2x6106
                     ' Only a stop in progress closes the files in the working and template
                     ' folders. Any other non-Ok state leaves the files as they are but still
                     ' restores the application settings.
-                    If rs.ReadyState = ReadyState.EnuReadyState.Ko Then
+                    If rs.ReadyState = ReadyState.EnuReadyState.None Then
                         Dim readyStateCloseFiles As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                         ' If closing fails during a stop, the method returns before
                         ' RestoreParamApplication runs.

@@ -494,11 +494,11 @@ FinBien:
 
             If (pioResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 
-                ' On Ko, files in the Jalralor folders are closed first. The code then falls
+                ' On None, files in the Jalralor folders are closed first. The code then falls
                 ' through to restore the application settings and return the CommonTasks result.
                 ' On any non-Ready result, the presentation settings are not restored and the
                 ' working file is not closed.
-                If (pioResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko) Then
+                If (pioResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None) Then
 
                     ' --------------------------------------------------------------
                     ' TestComplete (CloseAllFilesInJALRALORFolder)

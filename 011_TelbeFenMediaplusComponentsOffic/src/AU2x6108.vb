@@ -343,7 +343,7 @@ Friend Class AU2x6108
                 ' ReadySuccessClose closes the files before restoring application settings. If
                 ' that close fails, it returns without restoring them. Presentation settings
                 ' are not restored on this branch.
-                If readystate.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If readystate.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     'l'utilisateur a cliquer sur le oui
                     Dim readystateClose As AssignedUnit.ReadyState
                     readystateClose = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)

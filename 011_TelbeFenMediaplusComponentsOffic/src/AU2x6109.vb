@@ -437,7 +437,7 @@ Friend Class AU2x6109
             ' folders first. Any non-Ok state then restores the application settings and
             ' returns, without restoring the presentation settings.
             If renStatus.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                If renStatus.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If renStatus.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim rsCheck As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If rsCheck.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")

@@ -264,7 +264,7 @@ Friend Class AU2x6110
             ' the state is Error, and if that close fails, its own state is returned without
             ' restoring the settings.
             If oUserrc.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                If oUserrc.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If oUserrc.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim rc As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If rc.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete") : Return rc
                 End If

@@ -403,7 +403,7 @@ Class AU2x6111
                 ' On Fatal, files in the working and template folders are closed first. If
                 ' that close fails, its own state is returned and the application settings are
                 ' not restored.
-                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     ' close all files from jalralor folder : mandatory when Powerpoint or dialog box of key to activate is opened
                     Dim ReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources),
                                                         Me.Paths.TemplateFolder(Me.Resources),

@@ -488,7 +488,7 @@ Friend Class AU2x6112 : Inherits AssignedUnitModel
                 ' Bien  tester si la présentation active est celle qui a été ouverte par JALRALOR.
                 ' La meilleur stratégie est de fermer tous les documents JALRALOR_.*
 
-                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
 
                     Dim closeState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then

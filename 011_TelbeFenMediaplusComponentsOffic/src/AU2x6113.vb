@@ -384,11 +384,11 @@ Friend Class AU2x6113
             ' Tâches de testComplete communes à toutes les unités
             state = My.Component.TestComplete.CommonTasks(Resources)
             ' A non-Ok state from the common tasks skips restoring presentation settings and
-            ' closing the working file. Only Ko also closes the files in
+            ' closing the working file. Only None also closes the files in
             ' the folders. Application settings are still restored before the state is
             ' returned.
             If Not state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If Not state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -562,7 +562,7 @@ Friend Class AU2x6114
             ' are restored in every case, but presentation settings and dictionaries are not.
             If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
-                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
 
                     'Ferme le fichier dans le dossier source
                     state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)

@@ -378,7 +378,7 @@ Friend Class AU2x6116
             If loReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' Only a critical error also closes the files in the user and template folders;
                 ' any non-Ok state still restores the application parameters before returning.
-                If loReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If loReadyState.ReadyState = ReadyState.EnuReadyState.None Then
                     'Suppression de tous les fichiers qui sont situés dans le dossier UserPath et TemplatePath
                     Dim res As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If res.ReadyState <> ReadyState.EnuReadyState.Ok Then

@@ -351,7 +351,7 @@ Friend Class AU2x6117
                 ' Only Ko closes files in the working and template folders. If that close fails,
                 ' its state is returned and the application parameters are not restored. Any other
                 ' non-Ok state skips the closing but still restores them.
-                If lioResult.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ko Then
+                If lioResult.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.None Then
                     Dim lioReadyState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
                     If lioReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                         FinTrace(Me.GetType().ToString(), "TestComplete")

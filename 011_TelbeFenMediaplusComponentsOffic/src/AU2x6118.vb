@@ -325,7 +325,7 @@ Friend Class AU2x6118
             ' closes files before the settings are restored.
             If oResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' S'il reste une boite de dialogue PowerPoint ouverte il faut la fermer avant de fermer PowerPoint.
-                If oResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If oResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim oCloseResult As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If oCloseResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -436,7 +436,7 @@ Friend Class AU2x6119
                 ' Only a Ko state closes the files in the Jalralor and template folders first.
                 ' Every non-Ok state restores the application parameters and returns without
                 ' restoring the presentation parameters.
-                If retreadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If retreadyState.ReadyState = ReadyState.EnuReadyState.None Then
                     'Fermeture de tous les classeurs présents dans les dossiers Jalralor et templates ainsi que les autres applications Office.
                     Dim readystateCloseExcel As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(resources), Paths.TemplateFolder(resources), resources)
                     If readystateCloseExcel.ReadyState <> ReadyState.EnuReadyState.Ok Then

@@ -393,7 +393,7 @@ Inherits AssignedUnitModel
             If ReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' Only Fail closes the files in the working folders. Any other non-Ok state skips
                 ' straight to restoring the application settings.
-                If ReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If ReadyState.ReadyState = ReadyState.EnuReadyState.None Then
 
                     Dim myReadyState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
                     If myReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then

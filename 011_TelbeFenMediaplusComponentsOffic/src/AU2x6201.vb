@@ -566,7 +566,7 @@ Friend Class AU2x6201
             ' When CommonTasks is not Ok, files in the folders are closed only for Nok.
             ' Application settings are still restored before the state is returned.
             If StateResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                If StateResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If StateResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim closeResult = TestComplete2.CloseAllFilesInJalralorFolders(Paths(MyBase.Resources), Paths.TemplateFolder(MyBase.Resources), MyBase.Resources)
                     If closeResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")

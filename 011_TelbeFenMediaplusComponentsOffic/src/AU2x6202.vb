@@ -516,7 +516,7 @@ Friend Class AU2x6202
                 ' If the common tasks report No_Ready, the files in the working folders are
                 ' closed first. If that fails, its state is returned as is and no settings are
                 ' restored.
-                If objReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If objReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     readyStateJalralor = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If readyStateJalralor.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")

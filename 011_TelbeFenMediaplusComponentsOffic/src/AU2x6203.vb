@@ -405,7 +405,7 @@ Friend Class AU2x6203
                 ' On AbortAll, the files in the working and template folders are closed first.
                 ' Application settings are restored on this early path too, and then the original
                 ' state is returned.
-                If myState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If myState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim myState2 As AssignedUnit.ReadyState
                     myState2 = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
                     If myState2.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then

@@ -459,7 +459,7 @@ Friend Class AU2x6204
             If vRes.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Dans le cas ou la présentation ne serait pas ouverte, le bench aurait été lancé donc les fichiers doivent être fermés
                 'Fermeture de tous les fichiers dans working et template
-                If vRes.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If vRes.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     ' Only a blocking error closes the files in the working and template folders.
                     ' Other non-ready states just restore the application settings and return.
                     Dim vReturnTestComplete As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)

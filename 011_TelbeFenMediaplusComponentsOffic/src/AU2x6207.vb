@@ -553,7 +553,7 @@ Friend Class AU2x6207
                 ' On a fatal error, files in the working and template folders are closed
                 ' before the application settings are restored. Presentation settings are not
                 ' restored on this path.
-                If rdReady.ReadyState = AssignedUnit.ReadyState.enuReadyState.Ko Then
+                If rdReady.ReadyState = AssignedUnit.ReadyState.enuReadyState.None Then
 
                     Dim readyState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If readyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then

@@ -345,7 +345,7 @@ Friend Class AU2x6208
                 ' Only readyNO closes the files left in the working and template folders. If that
                 ' closing fails, its state is returned at once and the application settings are
                 ' not restored.
-                If objReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If objReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim objReadyState2 As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
                     If objReadyState2.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")

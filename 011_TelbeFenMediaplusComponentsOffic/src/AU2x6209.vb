@@ -534,7 +534,7 @@ Class AU2x6209
 			newReadyState = My.Component.TestComplete.CommonTasks(Resources)
 			If newReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				'Fermer tous les fichiers ouverts          
-				If newReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+				If newReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
 					Dim readyState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Resources), Me.Paths.TemplateFolder(Resources), Resources)
 					If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 						Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")

@@ -512,7 +512,7 @@ Class AU2x6210
             ' Application settings are restored in every non-Ok case before returning.
             readyStateResult = My.Component.TestComplete.CommonTasks(resources)
             If readyStateResult.ReadyState <> ReadyState.EnuReadyState.Ok Then
-                If readyStateResult.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If readyStateResult.ReadyState = ReadyState.EnuReadyState.None Then
                     readyStateResult = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(resources), Paths.TemplateFolder(resources), resources)
                     If readyStateResult.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")

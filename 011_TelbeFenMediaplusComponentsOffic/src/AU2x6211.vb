@@ -500,7 +500,7 @@ Inherits AssignedUnitModel
             ' path, and the original result is returned unless closing the files itself fails.
             If Not readystate.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Arrêter le traitement si un des paramétres de la présentation n'est pas vérifiés
-                If readystate.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If readystate.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     'Ferme tous les fichiers des dossiers de stockage
                     Dim ReadyState2 As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If Not ReadyState2.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then

@@ -612,7 +612,7 @@ Friend Class AU2x6212
                 ' template folders is closed before the settings are restored. Other
                 ' non-success states skip the closing but still restore the application
                 ' settings.
-                If result.ReadyState = EnuReadyState.Ko Then ' Il reste des fichiers
+                If result.ReadyState = EnuReadyState.None Then ' Il reste des fichiers
                     Dim closeResult As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If closeResult.ReadyState <> EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")

@@ -333,7 +333,7 @@ Friend Class AU2x6213
 				' When CommonTasks returns NO, files in the working and template folders are
 				' closed first. On any non-YES state, only the application settings are
 				' restored, never the presentation settings.
-				If tmpRead.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+				If tmpRead.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
 					'Fermeture de tous les fichier présent dans les dossiers JALRALOR
 					Dim res As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
 					If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then

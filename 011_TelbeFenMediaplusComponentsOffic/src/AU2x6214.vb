@@ -565,7 +565,7 @@ Friend Class AU2x6214
             _ReadyState = My.Component.TestComplete.CommonTasks(Me.Resources)
 
             If _ReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
-                If _ReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If _ReadyState.ReadyState = ReadyState.EnuReadyState.None Then
                     ' Files in the working and template folders are closed only when the state is
                     ' Failed. Any other non-Ok state skips this step.
                     _ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Resources), Me.Paths.TemplateFolder(Resources), Resources)

@@ -324,7 +324,7 @@ Friend Class AU2x6215
                 ' On Cancel, files are closed first and application settings are restored only
                 ' if closing succeeds. Any other non-Ok state just restores the settings and
                 ' is returned.
-                If objReadyState.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If objReadyState.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     'close all file PP/Word in Jalralor Folder and all file in Templates Folder
                     objReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If objReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then

@@ -346,7 +346,7 @@ Friend Class AU2x6301
             ' close leads to Yes being returned below. Any other non-Yes state is returned
             ' unchanged after the application settings are restored.
             If isAppInstalled.ReadyState <> pb.AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                If isAppInstalled.ReadyState = pb.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If isAppInstalled.ReadyState = pb.AssignedUnit.ReadyState.EnuReadyState.None Then
                     isAppInstalled = cp.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If isAppInstalled.ReadyState <> pb.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         at.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")

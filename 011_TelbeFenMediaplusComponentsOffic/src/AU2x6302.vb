@@ -434,7 +434,7 @@ Friend Class AU2x6302
                 ' restored. If that close succeeds, the Ready state it returns is passed back,
                 ' and the presentation settings, working file and other files are not handled
                 ' on this path.
-                If returnValues.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If returnValues.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     returnValues = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If returnValues.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")

@@ -378,7 +378,7 @@ Friend Class AU2x6303
             If Not loError.ReadyState = EnuRes.OK Then
                 ' Only KO_Critical closes the files in the working folders here. Other non-OK
                 ' states go straight to restoring the application settings.
-                If loError.ReadyState = EnuRes.Ko Then
+                If loError.ReadyState = EnuRes.None Then
                     'Fermer les fichiers ouverts durant le test
                     loError = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If Not loError.ReadyState = EnuRes.OK Then

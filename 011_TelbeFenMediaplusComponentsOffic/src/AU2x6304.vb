@@ -580,7 +580,7 @@ Friend Class AU2x6304
             If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 'Si la pr‚sentation n'est pas active
-                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
 
                     'Fermeture de tous les fichiers dans les dossiers Jalralor (Dossiers Jalralor ,Dossier template et Macro Folder )
                     Dim _readyState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)

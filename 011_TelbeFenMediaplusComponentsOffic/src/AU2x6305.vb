@@ -342,7 +342,7 @@ Friend Class AU2x6305
             If lrsReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' Files are closed only for NotOk. Other non-Ok states skip the closing, but the
                 ' application settings are still restored and the original state is returned.
-                If lrsReturn.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If lrsReturn.ReadyState = ReadyState.EnuReadyState.None Then
                     ' Close working file and files which are opened in template folders
                     ' and in working folder
                     lrsReturn = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)

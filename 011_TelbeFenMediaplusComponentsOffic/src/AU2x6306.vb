@@ -384,7 +384,7 @@ Friend Class AU2x6306
                 ' On the Hidden path, the files in the target and template folders are closed
                 ' first. Only application parameters are restored before the non-successful
                 ' state is returned.
-                If returnValue.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If returnValue.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     'if hidden we need to check if other application are open.
                     returnValue = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
 

@@ -393,7 +393,7 @@ Friend Class AU2x6308
                 ' Only a Failed state closes every file in the working and template folders
                 ' before restoring settings. Any other non-Ok state restores the application
                 ' settings and returns that state unchanged.
-                If returnReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If returnReadyState.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim returnReadyStateClose As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
                     If returnReadyStateClose.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -439,7 +439,7 @@ Friend Class AU2x6309
                 ' On NotReady the folder files are left open. On any other state that is not
                 ' Ready they are closed first. In both cases the application settings are
                 ' restored before the state is returned.
-                If testcompleteReadyState.ReadyState <> ReadyState.EnuReadyState.Ko Then
+                If testcompleteReadyState.ReadyState <> ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     Dim newTestcompleteReadyState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If newTestcompleteReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")

@@ -394,7 +394,7 @@ Friend Class AU2x6310 : Inherits AssignedUnitModel
                 ' non-OK state goes straight on to restoring the application settings. If that
                 ' close itself fails, closeState is returned and the application settings are
                 ' not restored.
-                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")

@@ -545,7 +545,7 @@ Friend Class AU2x6311
                 ' in the working and template folders. When that close succeeds, its Yes_ is
                 ' the value returned below. The remaining steps and MyBase.TestComplete are
                 ' then skipped.
-                If objReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If objReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     '--------------------------------------------------------
                     ' 7 Ferme tous les fichiers ouverts dans les dossiers de travail
                     '--------------------------------------------------------

@@ -357,7 +357,7 @@ Friend Class AU2x6312
             If readyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only a NOK state closes the files in the working and template folders. Any other
                 ' non-OK state skips closing but still restores the application settings.
-                If readyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If readyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim readyStateForClose As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If readyStateForClose.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")

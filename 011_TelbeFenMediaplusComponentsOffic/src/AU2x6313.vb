@@ -352,7 +352,7 @@ Friend Class AU2x6313
 				' On the not-ready path, application settings are still restored before returning.
 				' Presentation settings are not restored here, and the working file is not closed
 				' here. Files in the product's folders are closed only for NotReady.
-				If (tcr.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko) Then
+				If (tcr.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None) Then
 					Dim tcr2 As Client.Plugin.Base.AssignedUnit.ReadyState
 					tcr2 = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)
 					If (tcr2.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then

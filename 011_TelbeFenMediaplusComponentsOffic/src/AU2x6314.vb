@@ -463,7 +463,7 @@ Friend Class AU2x6314
                 ' Files in the destination and template folders are closed only when
                 ' CommonTasks reports TestFailed. If that close fails, its state is returned
                 ' and application settings are not restored.
-                If IoRdyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If IoRdyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
 
                     Dim IoCloseState As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
 

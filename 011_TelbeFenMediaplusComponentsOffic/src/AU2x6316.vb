@@ -404,7 +404,7 @@ Class AU2x6316
                 ' On the not-ready path, files are closed only when the state is Initializable.
                 ' Application parameters are restored in either case, but presentation parameters
                 ' are not restored on this path.
-                If returnReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If returnReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim returnTestComplete As AssignedUnit.ReadyState
                     returnTestComplete = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If returnTestComplete.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then

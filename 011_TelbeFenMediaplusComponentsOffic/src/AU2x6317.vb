@@ -457,7 +457,7 @@ Friend Class AU2x6317
             ' folders closed first. If that close also fails, its state is returned and the
             ' application parameters stay unrestored.
             If lioReturn.ReadyState <> EnuReadyState.Ok Then
-                If lioReturn.ReadyState = EnuReadyState.Ko Then
+                If lioReturn.ReadyState = EnuReadyState.None Then
                     'Fermeture des programmes n'étant pas gérés par une exception
                     Dim lioReturnTemplate As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If lioReturnTemplate.ReadyState <> EnuReadyState.Ok Then

@@ -476,7 +476,7 @@ Friend Class AU2x6318
                 ' the folder files. When that succeeds, Ok is returned here without the remaining
                 ' closing steps. Any other non-Ok state is returned unchanged after the parameters
                 ' are restored.
-                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     ' Note : Utile uniquement si vous ne souhaiter pas afficher une zone de dialogue indiquant les fichiers dans lesquels vous 
                     ' avez trouvé des erreurs.
                     readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)

@@ -339,7 +339,7 @@ Friend Class AU2x6320
                 'ouvert dans les fichiers de travail, alors que tout est potentiellement ouvert
 
 
-                If (readyState.ReadyState = ReadyState.EnuReadyState.Ko) Then
+                If (readyState.ReadyState = ReadyState.EnuReadyState.None) Then
 
                     ' On a timeout, all files in the working and template folders are closed. If
                     ' that succeeds, readyState is now Ok and is returned below, so

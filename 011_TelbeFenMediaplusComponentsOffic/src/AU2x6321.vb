@@ -400,7 +400,7 @@ Friend Class AU2x6321
             If Not result.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' A Cancel from the common tasks still gets the offer to close files in the
                 ' Jalralor folders. Any other non-Ok result skips it.
-                If result.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If result.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     'S'il le veut, on lui donne la possibilité de fermer les fichiers
                     Dim ret As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If Not ret.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then

@@ -458,7 +458,7 @@ Friend Class AU2x6401
 			If vReturnValue.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				' Only NotReady closes the files in the working and template folders. Every
 				' non-Ready state still restores the application settings before returning.
-				If vReturnValue.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+				If vReturnValue.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.None Then
 					Dim vReturnCloseAllFiles As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
 					vReturnCloseAllFiles = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
 					If vReturnCloseAllFiles.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then

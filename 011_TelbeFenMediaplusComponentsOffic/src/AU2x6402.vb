@@ -367,7 +367,7 @@ Friend Class AU2x6402
             If (oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 ' On KO, files in the working and template folders are closed first. If that
                 ' close fails, its state is returned instead of the KO.
-                If (oReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko) Then
+                If (oReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None) Then
                     Dim oCloseReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
                     If (oCloseReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                         Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")

@@ -346,7 +346,7 @@ Friend Class AU2x6403 : Inherits AssignedUnitModel
             If TestCompleteReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
 
                 'Erreur Bloquante : Fermer tous les fichiers
-                If TestCompleteReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ko Then
+                If TestCompleteReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.None Then
                     Dim CloseFilesReadyState As Client.Plugin.Base.AssignedUnit.ReadyState
                     CloseFilesReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If CloseFilesReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then

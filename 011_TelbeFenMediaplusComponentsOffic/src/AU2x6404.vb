@@ -303,7 +303,7 @@ Friend Class AU2x6404
             If ready.ReadyState <> a1.ReadyState.EnuReadyState.Ok Then
                 ' On Ko, files left open in the working and template folders are closed first;
                 ' if that fails, its own state is returned instead.
-                If ready.ReadyState = a1.ReadyState.EnuReadyState.Ko Then
+                If ready.ReadyState = a1.ReadyState.EnuReadyState.None Then
                     Dim isJalralorFilesClosed = comp.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Resources), Resources)
                     If isJalralorFilesClosed.ReadyState <> a1.ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -425,7 +425,7 @@ Friend Class AU2x6405
             ' restored in every case, but presentation settings are not restored on this path.
             If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
 
-                If state.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If state.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim state2 As ReadyState = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If state2.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")

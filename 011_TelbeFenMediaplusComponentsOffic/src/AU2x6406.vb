@@ -300,7 +300,7 @@ Friend Class AU2x6406
                 ' files in the working and template folders. Every other non-OK state skips
                 ' that step. On this path, presentation settings are not restored, only
                 ' application settings.
-                If oRes.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If oRes.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim oRes2 As AssignedUnit.ReadyState
                     oRes2 = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If oRes2.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then

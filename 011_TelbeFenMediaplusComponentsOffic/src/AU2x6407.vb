@@ -410,7 +410,7 @@ Friend Class AU2x6407
             ' restored.
             If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 'Fermeture de la presenttaion en cas d'erreur
-                If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                If oReadyState.ReadyState <> ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     Dim oReturnCloseFichier As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If oReturnCloseFichier.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -538,7 +538,7 @@ Friend Class AU2x6408
                     ' application settings are restored. If that close fails, its state is
                     ' returned and the settings are not restored. On this path the presentation
                     ' settings are never restored.
-                    If oRs.ReadyState = ReadyState.EnuReadyState.Ko Then
+                    If oRs.ReadyState = ReadyState.EnuReadyState.None Then
                         Dim orsChild = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)  ' Utilisation de Component.TestComplete(comme dans Word) pour corriger le bug #5757
                         If orsChild.ReadyState <> ReadyState.EnuReadyState.Ok Then
 #If TRACE Then

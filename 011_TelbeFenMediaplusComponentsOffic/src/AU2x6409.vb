@@ -429,7 +429,7 @@ Friend Class AU2x6409
                 ' When the prerequisite fails, the files in the working and template folders are
                 ' closed first. Application settings are then restored before R is returned.
                 ' Presentation settings are not restored on this path.
-                If R.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If R.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim ReturnCode As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
                     If ReturnCode.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")

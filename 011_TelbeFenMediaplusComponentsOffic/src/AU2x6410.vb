@@ -360,7 +360,7 @@ Friend Class AU2x6410
 
                 ' Only after a step error are the working folders closed before the application
                 ' settings are restored. In this path the presentation settings are not restored.
-                If oReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If oReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim oReadyState2 As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If oReadyState2.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Call Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete") : Return oReadyState2

@@ -354,7 +354,7 @@ Friend Class AU2x6411
                 ' After an Accident, files in the working and template folders are closed before
                 ' the application settings are restored. Any other non-ready state only restores
                 ' the settings.
-                If Result.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If Result.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim Result2 As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If Result2.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")

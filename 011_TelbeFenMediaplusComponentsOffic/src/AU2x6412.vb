@@ -496,7 +496,7 @@ Class AU2x6412
             If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
 
                 'Modify Application State Properties which are not common 
-                If objReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If objReadyState.ReadyState = ReadyState.EnuReadyState.None Then
 
                     objReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
 

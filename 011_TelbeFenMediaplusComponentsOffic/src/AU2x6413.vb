@@ -419,7 +419,7 @@ Friend Class AU2x6413
             ' fails. On any other failure the application settings are restored and the failed
             ' state is returned. Presentation settings are not restored on this path.
             If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
-                If state.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If state.ReadyState = ReadyState.EnuReadyState.None Then
                     state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")

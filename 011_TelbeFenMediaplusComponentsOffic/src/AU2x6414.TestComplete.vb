@@ -29,7 +29,7 @@ Partial Friend Class AU2x6414
             ' fails after a FatalError, that state is returned and the application settings are
             ' not restored.
             If myReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
-                If myReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If myReadyState.ReadyState = ReadyState.EnuReadyState.None Then
                     'Fermer le fichier créé dans le répertoire du media
                     Dim myCloseReadyState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If myCloseReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then

@@ -340,7 +340,7 @@ Friend Class AU2x6415
                 ' A pending state first closes files left open in the exercise and template
                 ' folders. It still returns the original state after that cleanup, so the
                 ' caller sees Pending.
-                If state.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If state.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim state2 As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
                     If state2.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")

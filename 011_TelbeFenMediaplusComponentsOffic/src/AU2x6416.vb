@@ -751,7 +751,7 @@ Class AU2x6416
 				' With ExitTestCompleteWithError the files in the component and template
 				' folders are deleted first. In every non-Ok case application settings are
 				' then restored before returning, unless that deletion itself fails.
-				If olNotClosedDialogBoxes.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+				If olNotClosedDialogBoxes.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
 
 					'----------------------------------------------------------------
 					' Suppressions de tous les fichiers

@@ -421,7 +421,7 @@ Friend Class AU2x6501
 			Dim state As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Me.Resources)
 
 			If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-				If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+				If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
 
 					' Only a CheckFails state closes the working-folder files here; if that
 					' close fails, the method returns at once and the application parameters

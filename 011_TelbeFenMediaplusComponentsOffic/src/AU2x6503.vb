@@ -737,7 +737,7 @@ Friend Class AU2x6503
                 ' A Not_Ready result from the common tasks still closes the files in the
                 ' working folders; any other non-Ready state skips that step. If closing
                 ' fails, its own state is returned and the user parameters are not restored.
-                If enuReadyStateEnuResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If enuReadyStateEnuResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
 
                     ' Tests the result of the function and ends the process if false
                     Dim enuReadyStateEnuResult1 As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)

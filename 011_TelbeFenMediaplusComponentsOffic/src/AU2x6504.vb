@@ -376,7 +376,7 @@ Friend Class AU2x6504
                 ' A cancelled task still closes every file in the working and template folders
                 ' first. If that close fails, its state is returned and application parameters are
                 ' not restored.
-                If lorReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If lorReadyState.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim loCloseReadyState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If loCloseReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -425,7 +425,7 @@ Friend Class AU2x6505
             If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only a NotOk state tries to close files in the working and template folders.
                 ' Other non-Ok states go straight to restoring the application settings.
-                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim closeState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Call Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")

@@ -380,7 +380,7 @@ Friend Class AU2x6506
             If RtState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only a Failed state triggers the folder-wide close. Any other non-Ok state
                 ' goes straight to restoring application settings.
-                If RtState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If RtState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     RtState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If RtState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")

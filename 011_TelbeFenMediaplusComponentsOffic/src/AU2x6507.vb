@@ -354,7 +354,7 @@ Friend Class AU2x6507
                 ' SERVER_KO closes every file in the working and template folders and then
                 ' carries on with the normal cleanup. Any other non-OK state restores the
                 ' application settings and returns at once.
-                If result.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then ' il faut faire la procedure complete de resetTestComplete
+                If result.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.None Then ' il faut faire la procedure complete de resetTestComplete
                     Dim reset As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
                     If Not (reset.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                         Tools.Tracehelp.finTrace(Me.GetType.ToString(), "TestComplete")

@@ -425,7 +425,7 @@ Friend Class AU2x6508
             ' Any non-Ok state from CommonTasks still restores the application parameters before
             ' returning. A Ko state also closes every file in the work and template folders first.
             If retour.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                If retour.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If retour.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     retour = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If retour.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")

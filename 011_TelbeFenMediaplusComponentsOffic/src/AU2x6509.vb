@@ -463,7 +463,7 @@ Friend Class AU2x6509
 
                 ' Files in the folders are closed only for a Nok state. Other non-Ok states skip
                 ' straight to restoring application parameters.
-                If readyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If readyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim readyStateClose As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
 
                     ' If closing fails, its own state is returned instead of the state from

@@ -382,7 +382,7 @@ Friend Class AU2x6510
 
                 ' Tentative de fermeture de toutes les présentations ouvertes au cours de l'exécution 
 
-                If Result.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If Result.ReadyState = ReadyState.EnuReadyState.None Then
 
                     ' A non-Ready result here returns at once, before the application settings
                     ' are restored.

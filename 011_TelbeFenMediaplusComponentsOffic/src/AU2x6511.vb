@@ -401,7 +401,7 @@ Friend Class AU2x6511
                 ' Only ReadyKO triggers closing the files in the working folders. Any other
                 ' non-OK state goes straight to restoring the application settings. If that
                 ' closing fails, the method returns before the settings are restored.
-                If ios.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If ios.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     ' On ferme les fichiers ouverts dans jalralor qui peuvent rester ouvert si l'utilisateur a refusé le filerecovery.
                     ios = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If ios.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then

@@ -427,9 +427,9 @@ Friend Class AU2x6512
 
             ' When common tasks are not Ok, only the application settings are restored before
             ' returning. The presentation settings are not restored on this path. Folder files
-            ' are closed first only when the state is Ko.
+            ' are closed first only when the state is None.
             If tmpReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                If tmpReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If tmpReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim tmpCloseState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If tmpCloseState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -484,7 +484,7 @@ Friend Class AU2x6513
             ' one.
             If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Ferme tous les fichiers se trouvant dans le dossier JALRALOR sur le disque
-                If rs.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If rs.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     rs = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
 
                     If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then

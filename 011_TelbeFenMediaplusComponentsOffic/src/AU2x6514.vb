@@ -325,7 +325,7 @@ Class AU2x6514 : Inherits AssignedUnitModel
          ' state closes the open files first. In every failure case the application settings
          ' saved in PreInit are still restored before returning.
          If rsReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
-            If rsReturn.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+            If rsReturn.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                ' Fermeture des présentations ouvertes
                Dim rsClose As Base.AssignedUnit.ReadyState
                rsClose = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)

@@ -445,7 +445,7 @@ Friend Class AU2x6515
                 ' settings are restored. On any other non-OK state, only the settings are
                 ' restored. In both cases the presentation settings are not restored and the
                 ' state is returned as it is.
-                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     '--- Ferme les fichiers ayant été ouverts automatiquement ----
                     Dim ReadyStateCatch As AssignedUnit.ReadyState
                     ReadyStateCatch = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)

@@ -496,7 +496,7 @@ Friend Class AU2x6516
             If imState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Files in the working folders are closed only on an explicit no. Application
                 ' settings are restored for any non-yes state, and FinalTasks is then skipped.
-                If imState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If imState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     'Close all files in the Jalralor folder
                     Dim returnState As Client.Plugin.Base.AssignedUnit.ReadyState
                     returnState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)

@@ -491,7 +491,7 @@ Friend Class AU2x6517
                 ' the working and template folders is closed without saving. Other non-Ok
                 ' states skip the closing but still restore the application options before
                 ' returning.
-                If aReadyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If aReadyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     'A dialog box has appeared and a closure was requested, we must therefore close all the opened files with a SaveChanges = No
                     Dim aReactionRestoreFiles As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If aReactionRestoreFiles.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then

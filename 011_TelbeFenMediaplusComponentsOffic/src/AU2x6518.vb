@@ -569,7 +569,7 @@ Friend Class AU2x6518
 				' When CommonTasks reports Initializing, the working files are closed before the
 				' user's application settings are restored. The method then returns CommonTasks'
 				' state without going through the normal cleanup below.
-				If (readyState.ReadyState = ReadyState.EnuReadyState.Ko) Then
+				If (readyState.ReadyState = ReadyState.EnuReadyState.None) Then
 					readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Resources), Paths.TemplateFolder(Resources), Resources)
 					If (readyState.ReadyState <> ReadyState.EnuReadyState.Ok) Then
 						Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -458,7 +458,7 @@ Friend Class AU2x6519
 
             enuReturn = My.Component.TestComplete.CommonTasks(Resources)
             If enuReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                If enuReturn.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If enuReturn.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     enuReturn = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If enuReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -435,7 +435,7 @@ Friend Class AU2x6522
             ' settings are restored before returning.
             If ReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 'check if OK to restore param PowerPoint
-                If ReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If ReadyState.ReadyState = ReadyState.EnuReadyState.None Then
                     ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Resources), Me.Paths.TemplateFolder(Resources), Me.Resources)
                     If ReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")

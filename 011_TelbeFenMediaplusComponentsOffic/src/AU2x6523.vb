@@ -420,7 +420,7 @@ Friend Class AU2x6523
                 ' folders. Any other non-Ok state skips that step. In both cases, only the
                 ' application settings are restored before returning, and the presentation
                 ' settings are not.
-                If returnValue.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If returnValue.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.None Then
 
                     Dim closeValue As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
 

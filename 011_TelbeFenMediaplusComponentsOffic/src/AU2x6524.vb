@@ -375,7 +375,7 @@ Friend Class AU2x6524
             ' template folders. If that close is not Ready, its state is returned and no
             ' parameters are restored.
             If Not etatReadyState.ReadyState = enuReadyState.EnuReadyState.Ok Then
-                If etatReadyState.ReadyState = enuReadyState.EnuReadyState.Ko Then
+                If etatReadyState.ReadyState = enuReadyState.EnuReadyState.None Then
                     Dim stateRS As enuReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If Not stateRS.ReadyState = enuReadyState.EnuReadyState.Ok Then
                         Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")

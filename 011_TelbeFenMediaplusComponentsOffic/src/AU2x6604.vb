@@ -311,7 +311,7 @@ Friend Class AU2x6604
             If readyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 'Si c'est une erreur sur les paramètres d'application, on essaie de fermer les fichiers d'JALRALOR
-                If readyState.ReadyState = Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If readyState.ReadyState = Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     ' An ErrorParamApp state first tries to close the files in the working and
                     ' template folders. If that also fails, its state is returned and
                     ' application settings are not restored. Otherwise settings are restored

@@ -367,7 +367,7 @@ Friend Class AU2x6606
             If retour.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On the NotSignificant path the files are closed here. The presentation
                 ' parameters are not restored on any path that leaves through this block.
-                If retour.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If retour.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     'close opened document
                     Dim retourClose As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If (retourClose.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then

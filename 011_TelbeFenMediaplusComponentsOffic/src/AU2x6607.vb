@@ -413,7 +413,7 @@ Friend Class AU2x6607
         Try
             readyState = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.TestComplete.CommonTasks(Resources)
             If readyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                If readyState.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If readyState.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     ' When CommonTasks ends with failure, all files in the folders from
                     ' Paths(Resources) and Paths.TemplateFolder(Resources) are closed first.
                     ' If that close fails, its state is returned and the application settings

@@ -332,7 +332,7 @@ Friend Class AU2x6609
 			' application settings unless that close fails.
 			If missionReadiness.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
-				If missionReadiness.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+				If missionReadiness.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
 
 					Dim closeReadiness = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(resources), Paths.TemplateFolder(resources), resources)
 					If closeReadiness.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete") : Return closeReadiness

@@ -420,7 +420,7 @@ Friend Class AU2x6206
                ' before application settings are restored. Any other non-Ready state only
                ' restores settings. Both paths return the original state and skip
                ' RestoreParamPresentation.
-               If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+               If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                    'fermeture de fichiers ouverts par l'utilisateur 
                    Dim newReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                    If newReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then

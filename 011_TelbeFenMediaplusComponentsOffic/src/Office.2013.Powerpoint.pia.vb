@@ -443,7 +443,7 @@ Friend Class AU2x6205
             ' presentation parameters.
             If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
-                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     'Fermer le document source pour libérer le fichier 'response'
                     state = Office.V2013.Powerpoint.AssignedUnits.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then

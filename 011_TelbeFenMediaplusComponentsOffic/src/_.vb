@@ -366,7 +366,7 @@ AU2x6602 : Inherits AssignedUnitModel
             Dim testCompleteState As AU.ReadyState = My.Component.TestComplete.CommonTasks(Resources)
 
             If testCompleteState.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then
-                If testCompleteState.ReadyState = AU.ReadyState.EnuReadyState.Ko Then
+                If testCompleteState.ReadyState = AU.ReadyState.EnuReadyState.None Then
                     ' Only a Cancel state closes the files in the working folders. Any other
                     ' non-Ready state goes straight to restoring the application settings. If
                     ' closing fails, the method returns before that restore.

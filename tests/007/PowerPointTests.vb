@@ -124,7 +124,7 @@ Public Class PowerPointTests
     End Sub
 
     <Fact>
-    Public Sub PreTest_AsksToWaitWhilePowerPointIsBusyAndToStartAgainWhenSlidesWereAdded()
+    Public Sub PreTest_AsksToWaitWhilePowerPointIsBusyAndToStartAgainWhenSlidesWereAdded_TestCompleteClearsTheExerciseFolderOncePowerPointIsClosed()
         Using run As New PowerPointRun()
             StartSlideShowUnit(run)
             Dim presentation As Ppt.Presentation = PowerPointRun.PowerPoint.ActivePresentation
@@ -137,6 +137,15 @@ Public Class PowerPointTests
             run.Manager.TestCurrentAU()
             Assert.Contains("AU 2x8117 PreTest: ShowDialogAndStartAgain", run.Output.ToString())
             Assert.Contains("Message [Warning] Slides were added or deleted", run.Output.ToString())
+
+            ' The learner closes PowerPoint: TestComplete then deletes the files left in the exercise folder.
+            Dim notes As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.Personal), PowerPointRun.ExerciseFolder, "Notes.txt")
+            File.WriteAllText(notes, "learner's notes")
+            PowerPointRun.PowerPoint.Quit()
+            run.Manager.TestCurrentAU()
+            Assert.Contains("Message [Warning] PowerPoint was closed", run.Output.ToString())
+            Assert.True(run.Manager.Quit())
+            Assert.False(File.Exists(notes))
         End Using
     End Sub
 

@@ -206,7 +206,11 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
             End SyncLock
             Try
                 If Not pioProcess.HasExited Then pioProcess.Kill()
-                pioProcess.WaitForExit(5000)
+                ' Mono's WaitForExit does not wait for a process that is not its own child.
+                Dim deadline As Date = Date.Now.AddSeconds(5)
+                Do While Not pioProcess.HasExited AndAlso Date.Now < deadline
+                    Threading.Thread.Sleep(50)
+                Loop
             Catch ex As InvalidOperationException
             End Try
         End Sub

@@ -318,10 +318,10 @@ Namespace My.Component
                         Tracehelp.FinTrace("TestComplete", "CommonTasks", "Ok")
                         Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
-                    ' Any state other than busy or ready yields Ko and does nothing.
+                    ' Any state other than busy or ready yields None and does nothing.
                     Case Else
                         Tracehelp.FinTrace("TestComplete", "CommonTasks", "None")
-                        Return New ReadyState(ReadyState.EnuReadyState.Ko)
+                        Return New ReadyState(ReadyState.EnuReadyState.None)
 
                 End Select
             Catch wae As WindowsApplicationException

@@ -49,13 +49,6 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
             End Get
         End Property
 
-        ''' <summary>The stand-in PowerPoint process of this instance.</summary>
-        Public ReadOnly Property Process As Process
-            Get
-                Return pioProcess
-            End Get
-        End Property
-
         Public ReadOnly Property Application As Application
             Get
                 Return Me

@@ -162,19 +162,25 @@ Friend NotInheritable Class ApplicationManager
     ''' </summary>
     Friend Shared Function CreateNewApplicationByProcess(ByVal processName As String) As Boolean
         Tools.Tracehelp.DebutTrace("ApplicationManager", "CreateNewApplicationByProcess")
-        ' Marshal.GetActiveObject (the running object table) is not available here: the running
-        ' instances are those the PowerPoint stand-in lists.
-        For Each app As PowerPointInterop.Application In PowerPointInterop.Application.Running
-            If Not app.Process.HasExited AndAlso app.Process.ProcessName = processName Then
-                powerpointApp = app
-                powerpointProcess = app.Process
-                isAppliExist = True
-                Tools.Tracehelp.FinTrace("ApplicationManager", "CreateNewApplicationByProcess", "True")
-                Return True
-            End If
-        Next
-        Tools.Tracehelp.FinTrace("ApplicationManager", "CreateNewApplicationByProcess", "False")
-        Return False
+        Dim app As PowerPointInterop.Application = CType(getActiveObject("PowerPoint.Application"), PowerPointInterop.Application)
+        If app Is Nothing OrElse GetExistingProcess(processName) Is Nothing Then
+            Tools.Tracehelp.FinTrace("ApplicationManager", "CreateNewApplicationByProcess", "False")
+            Return False
+        End If
+        powerpointApp = app
+        isAppliExist = True
+        Tools.Tracehelp.FinTrace("ApplicationManager", "CreateNewApplicationByProcess", "True")
+        Return True
+    End Function
+
+    Public Shared Function getActiveObject(ByVal sAppName As String) As Object
+        Try
+            ' Marshal.GetActiveObject throws when no instance is registered in the running
+            ' object table. Callers receive Nothing in that case.
+            Return Marshal.GetActiveObject(sAppName)
+        Catch ex As Exception
+            Return Nothing
+        End Try
     End Function
 
     ''' <summary>

@@ -40,7 +40,6 @@ Namespace My.Component
             TestComplete_closeallfilesinenifolders_error = 74532340
             TestComplete_closenewfilescreated_error = 74532341
             TestComplete_finaltasks_error = 74532342
-            TestComplete_closenewfiles_error = 74531426
             TestComplete_closeexplorerwindow_error = 74531427
         End Enum
 
@@ -52,43 +51,6 @@ Namespace My.Component
 
 #End Region
 
-
-        Friend Shared Sub CloseNewFiles()
-            Tracehelp.DebutTrace("TestComplete", "CloseNewFiles")
-            Try
-                ' Runs from the last index down because closing a presentation removes it from the
-                ' collection. Counting up would shift the remaining items onto already visited
-                ' indices.
-                For i As Integer = ApplicationManager.Application.Presentations.Count To 1 Step -1
-                    Try
-                        ' Fails when there is no active presentation or no print preview open. The
-                        ' error is ignored so cleanup goes on.
-                        ApplicationManager.Application.ActivePresentation.CommandBars.ExecuteMso("PrintPreviewClose")
-                    Catch ex As Exception
-                    End Try
-                    For Each slideShowSetting As SlideShowWindow In ApplicationManager.Application.SlideShowWindows
-                        slideShowSetting.View.Exit()
-                    Next
-                    ' Path "" means the presentation was never saved to disk. Saved = 0 is
-                    ' msoFalse, meaning it has unsaved changes. Only presentations meeting both
-                    ' are closed.
-                    If ApplicationManager.Application.Presentations(i).Path = "" And ApplicationManager.Application.Presentations(i).Saved = 0 Then
-                        ApplicationManager.Application.Presentations(i).Close()
-                    End If
-                Next
-            Catch wae As WindowsApplicationException
-                Tracehelp.FinTrace("TestComplete", "CloseNewFiles")
-                Throw
-            Catch ex As Exception
-                'Message d'erreur anormale
-                Dim appException As New WindowsApplicationException("Une erreur est survenue durant la fermeture des nouveaux fichiers de travail", ex)
-                System.Diagnostics.Trace.TraceError("Error : " & appException.ToString())
-                appException.ErrorNumber = enuExceptionNumber.TestComplete_closenewfiles_error
-                Tracehelp.FinTrace("TestComplete", "CloseNewFiles")
-                Throw appException
-            End Try
-            Tracehelp.FinTrace("TestComplete", "CloseNewFiles")
-        End Sub
 
         Friend Shared Sub RestoreParamApplication(ByVal userParameters As UserParameters)
             Dim regKey As RegistryKey = Nothing

@@ -55,12 +55,6 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
             End Get
         End Property
 
-        Public ReadOnly Property Version As String
-            Get
-                Return pioVersion
-            End Get
-        End Property
-
         Public ReadOnly Property Name As String
             Get
                 Return "Microsoft PowerPoint"
@@ -97,15 +91,6 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
             End Get
             Set(ByVal value As PpWindowState)
                 SetValue("WindowState", value)
-            End Set
-        End Property
-
-        Public Property DisplayAlerts As PpAlertLevel
-            Get
-                Return GetValue(Of PpAlertLevel)("DisplayAlerts", PpAlertLevel.ppAlertsAll)
-            End Get
-            Set(ByVal value As PpAlertLevel)
-                SetValue("DisplayAlerts", value)
             End Set
         End Property
 

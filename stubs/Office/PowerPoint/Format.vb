@@ -70,25 +70,6 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
             Visible = MsoTriState.msoTrue
         End Sub
 
-        Public Sub TwoColorGradient(ByVal Style As MsoGradientStyle, ByVal [Variant] As Integer)
-            Type = MsoFillType.msoFillGradient
-            GradientColorType = MsoGradientColorType.msoGradientTwoColors
-        End Sub
-
-        Public Sub OneColorGradient(ByVal Style As MsoGradientStyle, ByVal [Variant] As Integer, ByVal Degree As Single)
-            Type = MsoFillType.msoFillGradient
-            GradientColorType = MsoGradientColorType.msoGradientOneColor
-        End Sub
-
-        Public Sub PresetGradient(ByVal Style As MsoGradientStyle, ByVal [Variant] As Integer, ByVal PresetGradientType As MsoPresetGradientType)
-            Type = MsoFillType.msoFillGradient
-            GradientColorType = MsoGradientColorType.msoGradientPresetColors
-        End Sub
-
-        Public Sub UserPicture(ByVal PictureFile As String)
-            Type = MsoFillType.msoFillPicture
-        End Sub
-
         ''' <summary>The stops of a gradient fill (none until the fill is a gradient).</summary>
         Public ReadOnly Property GradientStops As GradientStops
             Get
@@ -322,14 +303,6 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
             End Get
         End Property
 
-        Public Property Selected As Boolean
-            Get
-                Return GetValue(Of Boolean)("Selected")
-            End Get
-            Set(ByVal value As Boolean)
-                SetValue("Selected", value)
-            End Set
-        End Property
     End Class
 
     Public Class SlideShowTransition
@@ -341,24 +314,6 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
             End Get
             Set(ByVal value As PpEntryEffect)
                 SetValue("EntryEffect", value)
-            End Set
-        End Property
-
-        Public Property Speed As PpTransitionSpeed
-            Get
-                Return GetValue(Of PpTransitionSpeed)("Speed", PpTransitionSpeed.ppTransitionSpeedFast)
-            End Get
-            Set(ByVal value As PpTransitionSpeed)
-                SetValue("Speed", value)
-            End Set
-        End Property
-
-        Public Property Duration As Single
-            Get
-                Return GetValue(Of Single)("Duration", 0)
-            End Get
-            Set(ByVal value As Single)
-                SetValue("Duration", value)
             End Set
         End Property
 
@@ -377,15 +332,6 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
             End Get
             Set(ByVal value As MsoTriState)
                 SetValue("AdvanceOnTime", value)
-            End Set
-        End Property
-
-        Public Property AdvanceOnClick As MsoTriState
-            Get
-                Return GetValue(Of MsoTriState)("AdvanceOnClick", MsoTriState.msoTrue)
-            End Get
-            Set(ByVal value As MsoTriState)
-                SetValue("AdvanceOnClick", value)
             End Set
         End Property
 
@@ -427,22 +373,10 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
             End Set
         End Property
 
-        Public Sub ImportFromFile(ByVal FileName As String)
-            Name = IO.Path.GetFileName(FileName)
-        End Sub
     End Class
 
     Public Class AnimationSettings
         Inherits Node
-
-        Public Property Animate As MsoTriState
-            Get
-                Return GetValue(Of MsoTriState)("Animate", MsoTriState.msoFalse)
-            End Get
-            Set(ByVal value As MsoTriState)
-                SetValue("Animate", value)
-            End Set
-        End Property
 
         Public Property EntryEffect As PpEntryEffect
             Get
@@ -498,15 +432,6 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
             End Set
         End Property
 
-        Public Property AnimationOrder As Integer
-            Get
-                Return GetValue(Of Integer)("AnimationOrder", 0)
-            End Get
-            Set(ByVal value As Integer)
-                SetValue("AnimationOrder", value)
-            End Set
-        End Property
-
         Public ReadOnly Property PlaySettings As PlaySettings
             Get
                 Return Part(Of PlaySettings)("PlaySettings")
@@ -541,24 +466,6 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
             End Set
         End Property
 
-        Public Property HideWhileNotPlaying As MsoTriState
-            Get
-                Return GetValue(Of MsoTriState)("HideWhileNotPlaying", MsoTriState.msoFalse)
-            End Get
-            Set(ByVal value As MsoTriState)
-                SetValue("HideWhileNotPlaying", value)
-            End Set
-        End Property
-
-        Public Property LoopUntilStopped As MsoTriState
-            Get
-                Return GetValue(Of MsoTriState)("LoopUntilStopped", MsoTriState.msoFalse)
-            End Get
-            Set(ByVal value As MsoTriState)
-                SetValue("LoopUntilStopped", value)
-            End Set
-        End Property
-
         Public Property StopAfterSlides As Integer
             Get
                 Return GetValue(Of Integer)("StopAfterSlides", 1)
@@ -587,19 +494,6 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
             MyBase.New(node, "Effects")
         End Sub
 
-        ''' <summary>An effect for the shape, at that 1-based index (the end when -1).</summary>
-        Public Function AddEffect(ByVal Shape As Shape, ByVal effectId As MsoAnimEffect, Optional ByVal Level As MsoAnimateByLevel = MsoAnimateByLevel.msoAnimateLevelNone, Optional ByVal trigger As MsoAnimTriggerType = MsoAnimTriggerType.msoAnimTriggerOnPageClick, Optional ByVal Index As Integer = -1) As Effect
-            Dim e As Effect = pioOwner.AddChild(Of Effect)("Effects", If(Index < 1, -1, Index - 1))
-            e.Init(Shape, effectId, trigger)
-            Return e
-        End Function
-
-        Public Function FindFirstAnimationFor(ByVal Shape As Shape) As Effect
-            For Each e As Effect In Items
-                If e.Shape Is Shape Then Return e
-            Next
-            Return Nothing
-        End Function
     End Class
 
     Public Class SequenceNode
@@ -662,12 +556,6 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
             pioParent.Children("Effects").Remove(Me)
         End Sub
 
-        Public Sub MoveTo(ByVal toPos As Integer)
-            Dim l = pioParent.Children("Effects")
-            l.Remove(Me)
-            l.Insert(toPos - 1, Me)
-        End Sub
-
         Public ReadOnly Property DisplayName As String
             Get
                 Dim s As Shape = Shape
@@ -700,15 +588,6 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
             End Get
             Set(ByVal value As MsoAnimTriggerType)
                 SetValue("TriggerType", value)
-            End Set
-        End Property
-
-        Public Property Duration As Single
-            Get
-                Return GetValue(Of Single)("Duration", 0.5F)
-            End Get
-            Set(ByVal value As Single)
-                SetValue("Duration", value)
             End Set
         End Property
 
@@ -746,15 +625,6 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
             End Get
             Set(ByVal value As PpActionType)
                 SetValue("Action", value)
-            End Set
-        End Property
-
-        Public Property SlideShowName As String
-            Get
-                Return GetValue(Of String)("SlideShowName", "")
-            End Get
-            Set(ByVal value As String)
-                SetValue("SlideShowName", value)
             End Set
         End Property
 

@@ -475,15 +475,6 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
             End Get
         End Property
 
-        Public Property FollowMasterBackground As MsoTriState
-            Get
-                Return GetValue(Of MsoTriState)("FollowMasterBackground", MsoTriState.msoTrue)
-            End Get
-            Set(ByVal value As MsoTriState)
-                SetValue("FollowMasterBackground", value)
-            End Set
-        End Property
-
         Public Sub Delete()
             pioParent.Children("Slides").Remove(Me)
         End Sub
@@ -492,21 +483,6 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
             Dim p As Presentation = Ancestor(Of Presentation)()
             If p.Windows.Count > 0 Then p.Windows(1).View.GotoSlide(SlideIndex)
         End Sub
-
-        Public Sub MoveTo(ByVal toPos As Integer)
-            Dim l = pioParent.Children("Slides")
-            l.Remove(Me)
-            l.Insert(toPos - 1, Me)
-        End Sub
-
-        Public Function Duplicate() As SlideRange
-            Dim l = pioParent.Children("Slides")
-            Dim c As Slide = CType(CloneNode(), Slide)
-            c.pioParent = pioParent
-            l.Insert(SlideIndex, c)
-            c.SetSlideID(l.Cast(Of Slide).Max(Function(s) s.SlideID) + 1)
-            Return New SlideRange(c)
-        End Function
 
 
         ''' <summary>The notes page: a slide image and the notes' body placeholder.</summary>
@@ -697,15 +673,6 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
             End Get
         End Property
 
-        Public Property Preserved As MsoTriState
-            Get
-                Return GetValue(Of MsoTriState)("Preserved", MsoTriState.msoFalse)
-            End Get
-            Set(ByVal value As MsoTriState)
-                SetValue("Preserved", value)
-            End Set
-        End Property
-
         Public Sub Delete()
             pioParent.Children("Designs").Remove(Me)
         End Sub
@@ -842,14 +809,6 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
             End Get
         End Property
 
-        Public Property FollowMasterBackground As MsoTriState
-            Get
-                Return GetValue(Of MsoTriState)("FollowMasterBackground", MsoTriState.msoTrue)
-            End Get
-            Set(ByVal value As MsoTriState)
-                SetValue("FollowMasterBackground", value)
-            End Set
-        End Property
     End Class
 
     ''' <summary>The master's text styles (title, body, other), each with its levels' fonts.</summary>
@@ -1005,32 +964,6 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
             End Set
         End Property
 
-        Public Property SlideWidth As Single
-            Get
-                Return GetValue(Of Single)("SlideWidth", 960)
-            End Get
-            Set(ByVal value As Single)
-                SetValue("SlideWidth", value)
-            End Set
-        End Property
-
-        Public Property SlideHeight As Single
-            Get
-                Return GetValue(Of Single)("SlideHeight", 540)
-            End Get
-            Set(ByVal value As Single)
-                SetValue("SlideHeight", value)
-            End Set
-        End Property
-
-        Public Property FirstSlideNumber As Integer
-            Get
-                Return GetValue(Of Integer)("FirstSlideNumber", 1)
-            End Get
-            Set(ByVal value As Integer)
-                SetValue("FirstSlideNumber", value)
-            End Set
-        End Property
     End Class
 
     Public Class HeadersFooters
@@ -1042,17 +975,6 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
             End Get
         End Property
 
-        Public ReadOnly Property Footer As HeaderFooter
-            Get
-                Return Part(Of HeaderFooter)("Footer")
-            End Get
-        End Property
-
-        Public ReadOnly Property DateAndTime As HeaderFooter
-            Get
-                Return Part(Of HeaderFooter)("DateAndTime")
-            End Get
-        End Property
     End Class
 
     Public Class HeaderFooter
@@ -1099,12 +1021,6 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
             SetValue("Text", text)
         End Sub
 
-        Public ReadOnly Property Author As String
-            Get
-                Return GetValue(Of String)("Author", "")
-            End Get
-        End Property
-
         Public ReadOnly Property Text As String
             Get
                 Return GetValue(Of String)("Text", "")
@@ -1145,15 +1061,6 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
             Return CType(Sections(sectionIndex - 1), Section).FirstSlide
         End Function
 
-        ''' <summary>Adds a section that starts at that slide; slides before it without a section get a first one, as PowerPoint does.</summary>
-        Public Function AddBeforeSlide(ByVal SlideIndex As Integer, ByVal sectionName As String) As Integer
-            If Sections.Count = 0 AndAlso SlideIndex > 1 Then AddBeforeSlide(1, "Default Section")
-            Dim index As Integer = Sections.Cast(Of Section).Count(Function(s) s.FirstSlide < SlideIndex)
-            Dim section As Section = pioPresentation.AddChild(Of Section)("Sections", index)
-            section.Name = sectionName
-            section.FirstSlide = SlideIndex
-            Return index + 1
-        End Function
     End Class
 
     Public Class Section

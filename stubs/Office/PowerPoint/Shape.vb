@@ -22,31 +22,6 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
             Return s
         End Function
 
-        Public Function AddShape(ByVal Type As MsoAutoShapeType, ByVal Left As Single, ByVal Top As Single, ByVal Width As Single, ByVal Height As Single) As Shape
-            Dim s As Shape = NewShape(MsoShapeType.msoAutoShape, If(Type = MsoAutoShapeType.msoShapeRectangle, "Rectangle", "Shape"), Left, Top, Width, Height)
-            s.AutoShapeType = Type
-            Return s
-        End Function
-
-        Public Function AddTextbox(ByVal Orientation As MsoTextOrientation, ByVal Left As Single, ByVal Top As Single, ByVal Width As Single, ByVal Height As Single) As Shape
-            Return NewShape(MsoShapeType.msoTextBox, "TextBox", Left, Top, Width, Height)
-        End Function
-
-        Public Function AddPicture(ByVal FileName As String, ByVal LinkToFile As MsoTriState, ByVal SaveWithDocument As MsoTriState, ByVal Left As Single, ByVal Top As Single, Optional ByVal Width As Single = 100, Optional ByVal Height As Single = 100) As Shape
-            If Not File.Exists(FileName) Then Throw New COMException("Shapes.AddPicture : the file " & FileName & " was not found.")
-            Return NewShape(MsoShapeType.msoPicture, "Picture", Left, Top, Width, Height)
-        End Function
-
-        Public Function AddTable(ByVal NumRows As Integer, ByVal NumColumns As Integer, Optional ByVal Left As Single = 0, Optional ByVal Top As Single = 0, Optional ByVal Width As Single = 400, Optional ByVal Height As Single = 100) As Shape
-            Dim s As Shape = NewShape(MsoShapeType.msoTable, "Table", Left, Top, Width, Height)
-            s.Table.Init(NumRows, NumColumns)
-            Return s
-        End Function
-
-        Public Function AddTitle() As Shape
-            Return AddPlaceholder(PpPlaceholderType.ppPlaceholderTitle)
-        End Function
-
         Friend Function AddPlaceholder(ByVal type As PpPlaceholderType) As Shape
             Dim s As Shape = NewShape(MsoShapeType.msoPlaceholder, If(type = PpPlaceholderType.ppPlaceholderTitle, "Title", "Content Placeholder"), 50, If(type = PpPlaceholderType.ppPlaceholderTitle, 30, 150), 860, If(type = PpPlaceholderType.ppPlaceholderTitle, 100, 340))
             s.PlaceholderFormat.Type = type
@@ -66,12 +41,6 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
             Return s
         End Function
 
-        Public ReadOnly Property HasTitle As MsoTriState
-            Get
-                Return If(TitleShape() Is Nothing, MsoTriState.msoFalse, MsoTriState.msoTrue)
-            End Get
-        End Property
-
         Public ReadOnly Property Title As Shape
             Get
                 Dim t As Shape = TitleShape()
@@ -86,12 +55,6 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
             Next
             Return Nothing
         End Function
-
-        Public ReadOnly Property Placeholders As ShapeRange
-            Get
-                Return New ShapeRange(Items.Cast(Of Shape).Where(Function(s) s.Type = MsoShapeType.msoPlaceholder).ToArray())
-            End Get
-        End Property
 
         ''' <summary>The shapes of those 1-based indexes or names (all when none is given).</summary>
         Public Function Range(Optional ByVal Index As Object = Nothing) As ShapeRange
@@ -238,12 +201,6 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
             End Set
         End Property
 
-        Public ReadOnly Property ZOrderPosition As Integer
-            Get
-                Return pioParent.Children("Shapes").IndexOf(Me) + 1
-            End Get
-        End Property
-
         Public ReadOnly Property HasTextFrame As MsoTriState
             Get
                 Return If(Type = MsoShapeType.msoPicture OrElse Type = MsoShapeType.msoTable OrElse Type = MsoShapeType.msoGroup, MsoTriState.msoFalse, MsoTriState.msoTrue)
@@ -329,10 +286,6 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
             sel.pioShapes.Add(Me)
         End Sub
 
-        Public Function Duplicate() As ShapeRange
-            Return New ShapeRange(New Shapes(pioParent).AddCopy(Me))
-        End Function
-
 
         Public ReadOnly Property Adjustments As Adjustments
             Get
@@ -394,11 +347,6 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
             Next
             Return New ShapeRange(items)
         End Function
-
-        ''' <summary>Copies the fill and line, for Apply.</summary>
-        Public Sub PickUp()
-            pioPicked = CType(CloneNode(), Shape)
-        End Sub
 
         ''' <summary>Applies the fill and line taken by PickUp.</summary>
         Public Sub Apply()
@@ -574,9 +522,6 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
             Next
         End Sub
 
-        Public Sub PickUp()
-            First.PickUp()
-        End Sub
     End Class
 
     Public Class GroupShapes
@@ -658,30 +603,12 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
             End Set
         End Property
 
-        Public Property TransparentBackground As MsoTriState
-            Get
-                Return GetValue(Of MsoTriState)("TransparentBackground", MsoTriState.msoFalse)
-            End Get
-            Set(ByVal value As MsoTriState)
-                SetValue("TransparentBackground", value)
-            End Set
-        End Property
-
         Public Property CropTop As Single
             Get
                 Return GetValue(Of Single)("CropTop", 0)
             End Get
             Set(ByVal value As Single)
                 SetValue("CropTop", value)
-            End Set
-        End Property
-
-        Public Property CropBottom As Single
-            Get
-                Return GetValue(Of Single)("CropBottom", 0)
-            End Get
-            Set(ByVal value As Single)
-                SetValue("CropBottom", value)
             End Set
         End Property
 

@@ -95,37 +95,6 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
             End Get
         End Property
 
-        Public Property WordWrap As MsoTriState
-            Get
-                Return GetValue(Of MsoTriState)("WordWrap", MsoTriState.msoTrue)
-            End Get
-            Set(ByVal value As MsoTriState)
-                SetValue("WordWrap", value)
-            End Set
-        End Property
-
-        Public Property AutoSize As PpAutoSize
-            Get
-                Return GetValue(Of PpAutoSize)("AutoSize", PpAutoSize.ppAutoSizeNone)
-            End Get
-            Set(ByVal value As PpAutoSize)
-                SetValue("AutoSize", value)
-            End Set
-        End Property
-
-        Public Property Orientation As MsoTextOrientation
-            Get
-                Return GetValue(Of MsoTextOrientation)("Orientation", MsoTextOrientation.msoTextOrientationHorizontal)
-            End Get
-            Set(ByVal value As MsoTextOrientation)
-                SetValue("Orientation", value)
-            End Set
-        End Property
-
-        Public Sub DeleteText()
-            TextRange.Text = ""
-        End Sub
-
         ''' <summary>The hyperlinks on the text: one per stretch of a paragraph whose runs lead to the same place, that stretch its text to display.</summary>
         Friend Function Hyperlinks() As List(Of Hyperlink)
             Dim found As New List(Of Hyperlink)
@@ -499,10 +468,6 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
             Return Paragraphs(Start, Length)
         End Function
 
-        Public Function Runs(Optional ByVal Start As Integer = -1, Optional ByVal Length As Integer = -1) As TextRange
-            Return Paragraphs(Start, Length)
-        End Function
-
         ''' <summary>Words Start to Start + Length - 1 (of the first paragraph of the range), with the spaces that follow each.</summary>
         ''' <summary>The words of the range (with the spaces that follow each), as (paragraph, start, length).</summary>
         Private Function WordBounds() As List(Of Integer())
@@ -538,16 +503,6 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
             If Start < 0 Then Return New TextRange(pioFrame, pioFirst, pioCount) With {.pioUnits = Me.Length, .pioStart = pioStart, .pioLength = pioLength}
             If Length < 0 Then Length = 1
             Return New TextRange(pioFrame, pioFirst, Math.Max(0, pioStart) + Start - 1, Length)
-        End Function
-
-        Public Function InsertAfter(Optional ByVal NewText As String = "") As TextRange
-            Text = Text & NewText
-            Return Me
-        End Function
-
-        Public Function InsertBefore(Optional ByVal NewText As String = "") As TextRange
-            Text = NewText & Text
-            Return Me
         End Function
 
         Public Sub Delete()
@@ -686,24 +641,6 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
             End Set
         End Property
 
-        Public Property Subscript As MsoTriState
-            Get
-                Return [Get](Of MsoTriState)("Font.Subscript", MsoTriState.msoFalse)
-            End Get
-            Set(ByVal value As MsoTriState)
-                [Set]("Font.Subscript", value)
-            End Set
-        End Property
-
-        Public Property Superscript As MsoTriState
-            Get
-                Return [Get](Of MsoTriState)("Font.Superscript", MsoTriState.msoFalse)
-            End Get
-            Set(ByVal value As MsoTriState)
-                [Set]("Font.Superscript", value)
-            End Set
-        End Property
-
         Public ReadOnly Property Color As ColorFormat
             Get
                 Return New ColorFormat(pioFormats(0), "Font.Color", pioFormats)
@@ -822,24 +759,6 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
             End Set
         End Property
 
-        Public Property StartValue As Integer
-            Get
-                Return pioFormat.Get(Of Integer)("Bullet.StartValue", 1)
-            End Get
-            Set(ByVal value As Integer)
-                pioFormat.Set("Bullet.StartValue", value)
-            End Set
-        End Property
-
-        Public Property RelativeSize As Single
-            Get
-                Return pioFormat.Get(Of Single)("Bullet.RelativeSize", 1)
-            End Get
-            Set(ByVal value As Single)
-                pioFormat.Set("Bullet.RelativeSize", value)
-            End Set
-        End Property
-
         Public ReadOnly Property Font As Font
             Get
                 Return pioFormat.BulletFont
@@ -884,16 +803,6 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
             End Get
             Set(ByVal value As MsoThemeColorIndex)
                 [Set]("ObjectThemeColor", value)
-                [Set]("Type", MsoColorType.msoColorTypeScheme)
-            End Set
-        End Property
-
-        Public Property SchemeColor As PpColorSchemeIndex
-            Get
-                Return pioFormat.Get(Of PpColorSchemeIndex)(pioName & ".SchemeColor", PpColorSchemeIndex.ppNotSchemeColor)
-            End Get
-            Set(ByVal value As PpColorSchemeIndex)
-                [Set]("SchemeColor", value)
                 [Set]("Type", MsoColorType.msoColorTypeScheme)
             End Set
         End Property

@@ -105,10 +105,10 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
             End Get
         End Property
 
-        ''' <summary>The pane of the slide (normal view: outline, slide, notes).</summary>
+        ''' <summary>The pane last activated, else the pane of the slide (normal view: outline, slide, notes).</summary>
         Public ReadOnly Property ActivePane As Pane
             Get
-                Return Panes(Math.Min(2, Panes.Count))
+                Return Panes(Math.Min(GetValue(Of Integer)("ActivePane", 2), Panes.Count))
             End Get
         End Property
 
@@ -183,6 +183,8 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
         End Property
 
         Public Sub Activate()
+            Dim w As DocumentWindow = CType(pioParent, DocumentWindow)
+            w.SetValue("ActivePane", w.Panes.All().IndexOf(Me) + 1)
         End Sub
     End Class
 
@@ -344,9 +346,6 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
                 Return pioView
             End Get
         End Property
-
-        Public Sub Activate()
-        End Sub
     End Class
 
     Public Class SlideShowView
@@ -386,10 +385,6 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
 
         Public Sub [Next]()
             If pioPosition < pioWindow.Presentation.Slides.Count Then pioPosition += 1 Else [Exit]()
-        End Sub
-
-        Public Sub Previous()
-            If pioPosition > 1 Then pioPosition -= 1
         End Sub
 
         Public Sub [Exit]()
@@ -442,24 +437,6 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
             End Get
             Set(ByVal value As MsoTriState)
                 SetValue("ShowWithAnimation", value)
-            End Set
-        End Property
-
-        Public Property LoopUntilStopped As MsoTriState
-            Get
-                Return GetValue(Of MsoTriState)("LoopUntilStopped", MsoTriState.msoFalse)
-            End Get
-            Set(ByVal value As MsoTriState)
-                SetValue("LoopUntilStopped", value)
-            End Set
-        End Property
-
-        Public Property SlideShowName As String
-            Get
-                Return GetValue(Of String)("SlideShowName", "")
-            End Get
-            Set(ByVal value As String)
-                SetValue("SlideShowName", value)
             End Set
         End Property
 
@@ -551,14 +528,6 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
             End Set
         End Property
 
-        Public Property NumberOfCopies As Integer
-            Get
-                Return GetValue(Of Integer)("NumberOfCopies", 1)
-            End Get
-            Set(ByVal value As Integer)
-                SetValue("NumberOfCopies", value)
-            End Set
-        End Property
     End Class
 
 End Namespace

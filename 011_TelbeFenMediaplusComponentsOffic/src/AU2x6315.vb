@@ -424,7 +424,7 @@ Friend Class AU2x6315
                 ' closed. Any other non-Ready state skips that. Both still restore the
                 ' application settings and return the CommonTasks state, which skips
                 ' QuitAppForHiddenPresentation and FinalTasks.
-                If (readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko) Then
+                If (readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None) Then
 
                     ' Fermer tous les fichiers contenus dans les dossiers de travail et de modèles
                     Dim closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)

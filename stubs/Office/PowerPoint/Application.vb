@@ -49,22 +49,9 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
             End Get
         End Property
 
-        ''' <summary>The stand-in PowerPoint process of this instance.</summary>
-        Public ReadOnly Property Process As Process
-            Get
-                Return pioProcess
-            End Get
-        End Property
-
         Public ReadOnly Property Application As Application
             Get
                 Return Me
-            End Get
-        End Property
-
-        Public ReadOnly Property Version As String
-            Get
-                Return pioVersion
             End Get
         End Property
 
@@ -104,15 +91,6 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
             End Get
             Set(ByVal value As PpWindowState)
                 SetValue("WindowState", value)
-            End Set
-        End Property
-
-        Public Property DisplayAlerts As PpAlertLevel
-            Get
-                Return GetValue(Of PpAlertLevel)("DisplayAlerts", PpAlertLevel.ppAlertsAll)
-            End Get
-            Set(ByVal value As PpAlertLevel)
-                SetValue("DisplayAlerts", value)
             End Set
         End Property
 
@@ -206,7 +184,11 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
             End SyncLock
             Try
                 If Not pioProcess.HasExited Then pioProcess.Kill()
-                pioProcess.WaitForExit(5000)
+                ' Mono's WaitForExit does not wait for a process that is not its own child.
+                Dim deadline As Date = Date.Now.AddSeconds(5)
+                Do While Not pioProcess.HasExited AndAlso Date.Now < deadline
+                    Threading.Thread.Sleep(50)
+                Loop
             Catch ex As InvalidOperationException
             End Try
         End Sub

@@ -332,7 +332,7 @@ Friend Class AU1x8101
                ' fails, its state is returned in place of rs.
                If rs.ReadyState = ocpp.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                Else
-                   If rs.ReadyState = ocpp.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                   If rs.ReadyState = ocpp.AssignedUnit.ReadyState.EnuReadyState.None Then
                        ' The working folder is passed so that only files opened from there are
                        ' closed before rs is returned.
                        Dim result As ocpp.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)

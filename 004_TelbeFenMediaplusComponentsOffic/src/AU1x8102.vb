@@ -411,7 +411,7 @@ Friend Class AU1x8102
                 ' With KeepGoing, the working-folder files are still closed. A failure while
                 ' closing takes priority over the KeepGoing state. Otherwise the KeepGoing
                 ' state is returned as it is.
-                If TestComplete.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If TestComplete.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim closeState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -389,7 +389,7 @@ Friend Class AU1x8103
                 ' On Retry, files in the working folder are closed before returning, and if
                 ' that closing fails its state is returned instead of Retry. Any other state
                 ' that is not Ok is returned with no closing.
-                If oReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If oReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim oState As AssignedUnit.ReadyState
                     oState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
                     If Not oState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then

@@ -365,7 +365,7 @@ Friend Class AU1x8104
             If OpRes.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' Only a Guide state closes the working-folder files before returning. Any
                 ' other non-ready state returns at once and leaves them open.
-                If OpRes.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If OpRes.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim closeRes As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If closeRes.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

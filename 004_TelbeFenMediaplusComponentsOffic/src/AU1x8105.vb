@@ -529,7 +529,7 @@ Class AU1x8105
                 ' FINWITHERRORS still closes files in the working folder before returning. This
                 ' keeps them from staying locked for the next run. Other non-READY states return
                 ' at once.
-                If oStateReadyContext.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If oStateReadyContext.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     '----------------------------------------------
                     ' Close all files in Jalralor folders
                     '-------

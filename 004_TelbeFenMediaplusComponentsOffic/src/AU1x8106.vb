@@ -373,7 +373,7 @@ Friend Class AU1x8106
                 ' returned, and restoring the saved settings is skipped. A failure while closing
                 ' is returned in place of the Warning. Any other non-Ok state returns at once with
                 ' nothing closed.
-                If (myReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko) Then
+                If (myReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None) Then
 
                     Dim myCloseReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(CType(Paths, Component.Paths).WorkingFolder)
 

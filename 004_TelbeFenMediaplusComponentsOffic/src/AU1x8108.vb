@@ -404,7 +404,7 @@ Friend Class AU1x8108
             If iReadyState.ReadyState <> enuReadyState.Ok Then
                 ' After a ReadyStateIsKo result, files in the working folder are still closed
                 ' before returning. Any other non-OK state returns without closing them.
-                If iReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ko Then
+                If iReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.None Then
                     Dim closeReadyState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
                     If closeReadyState.ReadyState <> enuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -395,7 +395,7 @@ Class AU1x8109
             state = My.Component.TestComplete.CommonTasks()
             If state.ReadyState <> enuReadyState.Ok Then
                 'exécution des tâches de fin de testcomplete
-                If state.ReadyState = enuReadyState.Ko Then
+                If state.ReadyState = enuReadyState.None Then
                     ' On a Warning, the working folder is still cleaned before the common
                     ' state is returned. Any other non-Ok state returns without cleanup.
                     Dim closeState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)

@@ -425,7 +425,7 @@ Friend Class AU1x8110
             If enuCommon.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 ' With NotForceOk, the files in the working folder are still closed before the
                 ' state is returned. If that close fails, its state is returned instead.
-                If enuCommon.ReadyState = AssignedUnit.ReadyState.enuReadyState.Ko Then
+                If enuCommon.ReadyState = AssignedUnit.ReadyState.enuReadyState.None Then
                     Dim enuClose As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
 
                     If enuClose.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then

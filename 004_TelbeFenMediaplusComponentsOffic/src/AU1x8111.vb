@@ -399,7 +399,7 @@ Friend Class AU1x8111
 
             Dim state As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks
             If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     ' On a Warning from CommonTasks, files in the working folder are still
                     ' closed. The Warning itself is then returned, unless the closing fails
                     ' and returns its own state.

@@ -322,7 +322,7 @@ Friend Class AU1x8112
             If (readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 ' In the Prudent state, files in the working folder are closed first. If that
                 ' close fails, its state is returned instead of the Prudent one.
-                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim closeState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
                     If (closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete") : Return closeState
                 End If

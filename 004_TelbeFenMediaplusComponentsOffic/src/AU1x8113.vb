@@ -389,7 +389,7 @@ Friend Class AU1x8113
             If result.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 ' When CommonTasks reports Nok, all files in the working folder are still closed.
                 ' A failure in that close is returned instead of the original result.
-                If (result.ReadyState = AssignedUnit.ReadyState.enuReadyState.Ko) Then
+                If (result.ReadyState = AssignedUnit.ReadyState.enuReadyState.None) Then
                     ' Tente une fermeture complète de tous les fichiers
                     Dim closeResult As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
                     If (closeResult.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok) Then

@@ -364,7 +364,7 @@ Friend Class AU1x8115
             'Initialiser les paramètres commun de l'UO
             Dim oReadyState = My.Component.TestComplete.CommonTasks()
             If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                If oReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If oReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     ' Even when CommonTasks reports Exception, files in the working folder are
                     ' still closed. A failure of that close is returned in place of the
                     ' original state.

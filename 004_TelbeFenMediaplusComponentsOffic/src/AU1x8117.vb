@@ -595,7 +595,7 @@ Friend Class AU1x8117
                 ' returning. Any other non-OK result returns at once without closing them. In both
                 ' cases the database and user settings are not restored, because those steps come
                 ' later.
-                If result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     ' -> fermeture des fichiers ouverts (Bloc lié à un anachronisme instruction précéde un pb concernant l'application Word lorsque l'on utilise l'instruction version)
 
                     ' -> fermeture des fichiers ouverts

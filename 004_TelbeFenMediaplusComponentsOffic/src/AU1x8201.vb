@@ -395,7 +395,7 @@ Class AU1x8201
                 ' When the common tasks report Error, the unit still tries to close the files in
                 ' the working folder. If that closing fails, its state is returned in place of the
                 ' original error.
-                If testCompleteState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If testCompleteState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim closeFiles As Client.Plugin.Base.AssignedUnit.ReadyState
                     closeFiles = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
                     If closeFiles.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then

@@ -524,7 +524,7 @@ Friend Class AU1x8202
                 ' Only an Error state closes the files in the working folder before returning,
                 ' and a failed close returns its own state instead of the original one. Other
                 ' states that are not Ok return without closing anything.
-                If ret.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If ret.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim retClose As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If retClose.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

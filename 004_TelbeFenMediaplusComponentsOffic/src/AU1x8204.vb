@@ -379,7 +379,7 @@ Friend Class AU1x8204
             If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On a Warning, the working folder files are still closed. If that close fails,
                 ' its state is returned instead of the Warning.
-                If returnState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If returnState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim returnState2 As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If returnState2.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")

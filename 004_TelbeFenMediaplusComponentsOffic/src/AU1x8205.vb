@@ -442,7 +442,7 @@ Friend Class AU1x8205
                    ' Only a NotOk state triggers closing the working-folder files. If that close
                    ' fails, its state is returned in place of the original one. Other non-Ok
                    ' states are returned as they are.
-                   If state.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                   If state.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                        Dim closeState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                        If closeState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                            TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")

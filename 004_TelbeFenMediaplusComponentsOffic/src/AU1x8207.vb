@@ -387,7 +387,7 @@ Friend Class AU1x8207
                 ' For CloseAll, files in the working folder are closed. If that succeeds, the
                 ' CloseAll state is still returned. In every non-Ok case the restore steps
                 ' below do not run in this call.
-                If CommonReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If CommonReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim finalResult As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If finalResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -444,7 +444,7 @@ Friend Class AU1x8208
                 ' Only a Ko state closes the files in the working folder before returning; other
                 ' non-Ok states return with those files left as they are. If that closing fails,
                 ' its own state is returned in place of Ko.
-                If state.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If state.ReadyState = ReadyState.EnuReadyState.None Then
                     '#t60
                     Dim closeState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
                     If closeState.ReadyState <> ReadyState.EnuReadyState.Ok Then

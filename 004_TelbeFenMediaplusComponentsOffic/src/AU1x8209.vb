@@ -452,7 +452,7 @@ Friend Class AU1x8209
                 ' Even when parameters are missing, the files in the working folder are still
                 ' closed before returning. A failure while closing takes precedence over the
                 ' missing-parameters state.
-                If r.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If r.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim v As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If v.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(MyBase.GetType.ToString, "TestComplete")

@@ -399,7 +399,7 @@ Friend Class AU1x8210
                 ' On retry, files left open in the working folder are closed first. If that
                 ' close fails, its state is returned; otherwise the original retry state is
                 ' returned.
-                If RdyState.ReadyState = Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If RdyState.ReadyState = Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim RdyStateClose As Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If RdyStateClose.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")

@@ -322,7 +322,7 @@ Friend Class AU1x8301
 				' When CommonTasks reports NotReady, files in the working folder are still
 				' closed. If that close also fails, its state is returned in place of the
 				' first one.
-				If lenmReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+				If lenmReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
 					Dim Clotureok As AssignedUnit.ReadyState
 					Clotureok = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
 					If Not Clotureok.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then

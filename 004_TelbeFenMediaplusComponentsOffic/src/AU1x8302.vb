@@ -396,7 +396,7 @@ Class AU1x8302
                 ' Only an Error state from CommonTasks causes the working folder's files to be
                 ' closed first; any other non-Ok state returns at once. If that close fails,
                 ' its own state is returned instead of the CommonTasks one.
-                If eTestComplete.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If eTestComplete.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     ' fermer tous les fichiers toujours ouverts de tous les logiciels
                     Dim eFermerFichierLogiciel As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
                     If Not eFermerFichierLogiciel.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then

@@ -394,7 +394,7 @@ Friend Class AU1x8304
             If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' The working folder's files are closed only on RS_Stopped; any other failed
                 ' state returns without closing them.
-                If myReturn.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If myReturn.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim myCloseReturn As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If myCloseReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         FinTrace(Me.GetType.ToString, "TestComplete")

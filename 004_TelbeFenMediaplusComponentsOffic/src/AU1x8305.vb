@@ -448,7 +448,7 @@ Friend Class AU1x8305
 
                 ' Only an Erreur state closes the working-folder files before leaving. If that
                 ' close fails, its state is returned instead of the original one.
-                If myReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If myReadyState.ReadyState = ReadyState.EnuReadyState.None Then
 
                     'close all files in JALRALOR_Tools before exiting
                     'close all office files contained in JALRALOR_ToolsX

@@ -488,7 +488,7 @@ Friend Class AU1x8306
             If Not oRS_Ret.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On PARTIAL, files in the working folder are still closed before returning.
                 ' If that close fails, its state is returned instead of the PARTIAL one.
-                If oRS_Ret.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If oRS_Ret.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim oRS_Close As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If Not oRS_Close.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")

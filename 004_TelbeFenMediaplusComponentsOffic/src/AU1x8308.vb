@@ -406,7 +406,7 @@ Class AU1x8308
                 ' Only an Error state triggers closing every file in the working folder. Other
                 ' non-Ok states are returned with files left as they are. If the close itself
                 ' fails, its state is returned in place of the original one.
-                If lReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If lReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim lCloseReadyState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If lCloseReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")

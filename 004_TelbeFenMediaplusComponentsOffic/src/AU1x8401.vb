@@ -437,7 +437,7 @@ Friend Class AU1x8401
                 ' On Ko, only the working folder's files are closed, and the Ko state
                 ' is returned. The parameter restores and the call to MyBase.TestComplete are
                 ' skipped. Any other non-Ok state returns without closing anything.
-                If oReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If oReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     'CloseAllFilesInJalralorFolders
                     Dim oCloseState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     ' Only a failed close replaces the Ko state as the return value.

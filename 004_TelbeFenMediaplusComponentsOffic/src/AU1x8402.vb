@@ -374,7 +374,7 @@ Class AU1x8402
                 ' before the warning is returned. If that closing fails, its state is returned
                 ' in place of the warning. Any other non-Ok state returns at once and closes
                 ' nothing.
-                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     ' The same working folder is passed here as in the normal path below.
                     Dim closeState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then

@@ -574,7 +574,7 @@ Friend Class AU1x8404
             Dim myReadyState As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks()
             If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' en cas de bug on essaye de fermer tous les fichiers
-                If myReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If myReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim closeReadyState As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If closeReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")

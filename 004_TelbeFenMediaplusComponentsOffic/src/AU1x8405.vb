@@ -402,7 +402,7 @@ Friend Class AU1x8405
                 ' When the common tasks report NotInitialized, files in the working folder are
                 ' still closed. If closing fails, its state is returned instead of the
                 ' original one.
-                If retour.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If retour.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim retourClose As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If retourClose.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")

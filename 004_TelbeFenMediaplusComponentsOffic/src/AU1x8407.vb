@@ -623,7 +623,7 @@ Friend Class AU1x8407
                 ' On DontUnderstand, the Office files in the working folder are still closed
                 ' before returning. If that close fails, its own state is returned instead of the
                 ' original one.
-                If myReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If myReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     'Fermer les clients OFFICE dans le répertoire TEMP\~OFFICE
                     Dim myReadyState2 As AssignedUnit.ReadyState
                     myReadyState2 = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)

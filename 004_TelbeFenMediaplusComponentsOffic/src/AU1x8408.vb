@@ -440,7 +440,7 @@ Friend Class AU1x8408
 #Region "CommonTasks"
             rs = My.Component.TestComplete.CommonTasks()
             If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                If rs.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If rs.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     ' When the common tasks fail, files in the working folder are still closed
                     ' before returning. A failure while closing takes precedence over the
                     ' original state.

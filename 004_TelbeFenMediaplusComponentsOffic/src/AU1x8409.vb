@@ -471,7 +471,7 @@ Friend Class AU1x8409
             If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Working-folder files are closed only for a Stop state. Any other non-Ok
                 ' state returns at once and leaves them open.
-                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     ' Fermeture de toutes les instances des fichiers JALRALOR (uniquement effectué si le test à été effectué jusqu'à la fin)
                     Dim state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then

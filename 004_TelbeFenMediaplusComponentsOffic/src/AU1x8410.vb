@@ -430,7 +430,7 @@ Friend Class AU1x8410
                 ' An n_a result still closes the files in the working folder before returning.
                 ' If that closing fails, its own result is returned instead. Any other non-Ok
                 ' state returns at once without closing anything.
-                If result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     result = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

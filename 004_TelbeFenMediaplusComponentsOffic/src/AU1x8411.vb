@@ -459,7 +459,7 @@ Friend Class AU1x8411
                 ' Only a TestError causes the files in the working folder to be closed before
                 ' returning. Any other non-Ok state is returned as is. If that close fails,
                 ' its own state is returned instead of the TestError.
-                If testCompleteState.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If testCompleteState.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim closeState As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If closeState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -370,7 +370,7 @@ Friend Class AU1x8412
             '*****************************************
             Dim res As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks()
             If res.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
-                If (res.ReadyState = AssignedUnit.ReadyState.enuReadyState.Ko) Then
+                If (res.ReadyState = AssignedUnit.ReadyState.enuReadyState.None) Then
                     Dim resultTest As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
                     If (resultTest.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok) Then
                         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")

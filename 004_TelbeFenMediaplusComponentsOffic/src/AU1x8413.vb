@@ -365,7 +365,7 @@ Friend Class AU1x8413
             If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On Cancel, the files in the working folder are still closed. If that closing
                 ' fails, its state is returned instead of Cancel.
-                If myReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If myReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim closeReadyState As AssignedUnit.ReadyState
                     closeReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
                     If closeReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then

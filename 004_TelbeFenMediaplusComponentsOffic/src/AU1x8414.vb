@@ -389,7 +389,7 @@ Friend Class AU1x8414
         Try
             Dim state As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks()
             If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     ' On NeedClose, files in the working folder are closed first and a failure
                     ' there takes priority. Otherwise the original NeedClose state is returned
                     ' and no settings are restored.

@@ -431,7 +431,7 @@ Class AU1x8415
             If RdyStaTemp.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only a Cancel state still closes the files in the working folder. Any other
                 ' state that is not Ok returns at once and leaves them open.
-                If RdyStaTemp.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If RdyStaTemp.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim RdyStaClose As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
                     If RdyStaClose.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")

@@ -391,7 +391,7 @@ Friend Class AU1x8416
             If stateAU.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 'ReadyState = ReadyState.Error (fonctionnement normal car l'apprenant a eu une erreur)
                 'Sinon échec réel
-                If stateAU.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If stateAU.ReadyState = ReadyState.EnuReadyState.None Then
                     ' An Error state is the normal outcome when the learner made a mistake.
                     ' Only in that case are the working-folder files still closed before
                     ' returning. Any other non-Ok state is returned at once without that

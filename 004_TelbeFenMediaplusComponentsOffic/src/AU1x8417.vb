@@ -425,7 +425,7 @@ Friend Class AU1x8417
                 ' On AbortSuccess, the files in the working folder are still closed before
                 ' leaving. If closing fails, its state is returned in place of the abort state.
                 ' Other non-success states return without closing anything.
-                If state.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If state.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim closeState As ReadyState
                     closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If closeState.ReadyState <> ReadyState.EnuReadyState.Ok Then

@@ -519,7 +519,7 @@ Friend Class AU1x8418
             If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only NotOK triggers an attempt to close the files left in the working folder.
                 ' Any other non-OK state is returned directly.
-                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
                     If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")

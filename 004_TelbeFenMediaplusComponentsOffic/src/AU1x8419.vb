@@ -427,7 +427,7 @@ Friend Class AU1x8419 : Inherits AssignedUnitModel
                 ' restoring registry values and the user's parameters, so those steps run only
                 ' on the normal path below. Any other non-Ok state returns at once without
                 ' closing anything.
-                If rks.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If rks.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     ' Met fin au déroulement de la relance de la AU.
                     ' (Ne ferme pas les fichiers et ne restaure pas les variables de registre)
                     Dim rksCancel As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)

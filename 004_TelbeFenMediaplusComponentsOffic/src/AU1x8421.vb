@@ -434,7 +434,7 @@ suite:
             If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' NotApplicable still closes files in the working folder before returning. Any
                 ' other non-Ok result returns with no cleanup.
-                If result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim closeResult As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
                     If closeResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -332,7 +332,7 @@ Friend Class AU1x8423
                 ' On ApplicationStateCorrupted, the files in the working folder are closed. If
                 ' that succeeds, the original CommonTasks state is returned. The user and
                 ' database settings are then not restored.
-                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim Rep As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If Rep.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -562,7 +562,7 @@ Friend Class AU1x8502
             Select Case retour.ReadyState
                 Case ReadyState.EnuReadyState.Ok
 
-                Case ReadyState.EnuReadyState.Ko
+                Case ReadyState.EnuReadyState.None
                     ' On a minor problem, only the files in the working folder are closed.
                     ' Database and user parameters are not restored on this path.
                     retour = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)

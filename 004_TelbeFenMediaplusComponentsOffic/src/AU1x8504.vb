@@ -557,7 +557,7 @@ Friend Class AU1x8504
             ' non-Ready states return without cleanup.
             If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'If this method return a Failed state
-                If myReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If myReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim myReadyState2 As Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
                     If myReadyState2.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 

@@ -374,7 +374,7 @@ Friend Class AU1x8505
             If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On Ko the working files are still closed before returning. If that close
                 ' fails, its state is returned in place of res.
-                If res.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If res.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim resClose As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If resClose.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

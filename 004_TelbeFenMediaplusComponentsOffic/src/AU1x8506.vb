@@ -394,7 +394,7 @@ Class AU1x8506
             'Verification de la variable Result du type AssignedUnit.ReadyState
             If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Verification si la variable Result du type AssignedUnit.ReadyState est egale a AssignedUnit.ReadyState.EnuReadyState.Ko
-                If result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     ' Files in the working folder are closed only when CommonTasks reports Failed.
                     ' Other non-Ready states return without closing anything.
                     Dim closeResult As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)

@@ -456,7 +456,7 @@ Friend Class AU1x8507
             ' Tâches effectuant le nettoyage final
             Dim readyState As ReadyState = My.Component.TestComplete.CommonTasks()
             If readyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
-                If readyState.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If readyState.ReadyState = ReadyState.EnuReadyState.None Then
                     ' When the common tasks report Locked, an attempt is made to close files
                     ' in the working folder. If that succeeds, the original Locked state is
                     ' still returned.

@@ -638,7 +638,7 @@ Friend Class AU1x8508
             If Not o_Ready.ReadyState = ReadyState.EnuReadyState.Ok Then
                 ' On a soft fail, files left open in the working folder are closed first. If that
                 ' closing succeeds, the original soft-fail state is still returned.
-                If o_Ready.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If o_Ready.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim rInstance As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If Not rInstance.ReadyState = ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

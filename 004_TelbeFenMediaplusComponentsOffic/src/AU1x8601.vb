@@ -393,7 +393,7 @@ Friend Class AU1x8601
                 ' On a Critical result the working-folder files are still closed before
                 ' leaving. The database and user settings are not restored on this path. If
                 ' closing fails, its result is returned instead of the original one.
-                If oStateResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If oStateResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim oCloseResult As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If CType(Not oCloseResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok, Boolean) Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -535,7 +535,7 @@ Friend Class AU1x8605
 
                 ' Only a KO status closes the files in the working folder before returning. Any
                 ' other non-Ok status returns with them left open.
-                If toResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If toResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim toResultClose As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If toResultClose.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -520,7 +520,7 @@ Friend Class AU1x8606
                 ' When the common tasks ask to ignore previous tasks, only the files in the
                 ' working folder are closed. The restore steps below are skipped and that
                 ' state is returned to the caller.
-                If (myreadystate.readyState = ReadyState.enuReadyState.Ko) Then
+                If (myreadystate.readyState = ReadyState.enuReadyState.None) Then
                     myreadystate = My.Component.TestComplete.CloseAllFilesInJalralorFolders(paths.WorkingFolder)
                     If (myreadystate.readyState <> ReadyState.enuReadyState.Ok) Then
                         tools.traceHelp.finTrace(MyBase.GetType.ToString, "TestComplete")

@@ -431,7 +431,7 @@ Friend Class AU1x8608
                 ' When the common checks report NotReady, files left open in the working folder
                 ' are still closed. If that closing fails, its state is returned instead of the
                 ' original one.
-                If (ready.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko) Then
+                If (ready.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None) Then
                     Dim closeReady As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
                     If (closeReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

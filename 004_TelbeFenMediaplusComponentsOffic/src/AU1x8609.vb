@@ -679,7 +679,7 @@ Friend Class AU1x8609
 
                 ' Only a KO state closes the Office files in the working folder before returning.
                 ' Any other non-OK state returns without cleanup.
-                If previousState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If previousState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     '*************************************************
                     'on ferme tous les fichiers MS OFFICE ouverts
                     'dans les répertoires JALRALOR

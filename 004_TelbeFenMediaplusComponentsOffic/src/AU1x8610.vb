@@ -496,7 +496,7 @@ Friend Class AU1x8610
             If (myAuReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 ' Files in the working folder are closed only when CommonTasks reports Failed.
                 ' Any other non-success state returns without closing them.
-                If (myAuReady.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko) Then
+                If (myAuReady.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None) Then
                     Dim myCloseReady As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     ' A failure to close takes precedence over the original state, so the
                     ' caller sees the close failure instead.

@@ -477,7 +477,7 @@ Friend Class AU1x8611
       If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
         ' On Break, files in the working folder are closed before returning, so the copy is not
         ' left open.
-        If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+        If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
           Dim closeState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
           If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -551,7 +551,7 @@ Friend Class AU1x8612
             If tstReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Even when common tasks report NotAvailable, files in the working folder are
                 ' still closed before that state is returned.
-                If tstReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If tstReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim tempReadystate As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If tempReadystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -342,7 +342,7 @@ Friend Class AU1x8613
             ' closing anything.
             reading = My.Component.TestComplete.CommonTasks
             If reading.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                If reading.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If reading.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     'Fermeture des fichiers en cours 
                     fermeture = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If fermeture.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then

@@ -430,7 +430,7 @@ Friend Class AU1x8614
             ' returning. Any other non-OK state returns immediately with files left open.
             If enuRetour.ReadyState <> EnuReadyState.Ok Then
                 ' Ferme tous les fichiers ouverts dans Access avant de retourner le message 
-                If enuRetour.ReadyState = EnuReadyState.Ko Then
+                If enuRetour.ReadyState = EnuReadyState.None Then
                     ' If closing fails, the close result is returned instead of the original
                     ' FailWithMessage state.
                     Dim enuRetourClose As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)

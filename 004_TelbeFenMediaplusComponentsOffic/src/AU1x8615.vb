@@ -414,7 +414,7 @@ Class AU1x8615
                 ' Only a NotReady result triggers closing the files in the working folder. If
                 ' that close also fails, its result is returned instead of the common-tasks
                 ' result. Other non-Ready states return without closing anything.
-                If (lsResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko) Then
+                If (lsResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None) Then
                     Dim lsCloseResult As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If (lsCloseResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                         FinTrace(Me.GetType().ToString(), "TestComplete")

@@ -352,7 +352,7 @@ Friend Class AU1x8617
                 ' Even when CommonTasks reports a missing resource, the working folder's files
                 ' are still closed. If that closing fails, its result is returned instead of
                 ' the original one.
-                If result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim result2 As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If result2.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -406,7 +406,7 @@ Friend Class AU1x8616
             If returnValue.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' On a cancel, the files in the working folder are still closed before the cancel
                 ' state is returned. If that closing fails, its own state is returned instead.
-                If returnValue.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If returnValue.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim closeValue As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If closeValue.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

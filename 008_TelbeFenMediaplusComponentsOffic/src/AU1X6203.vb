@@ -384,7 +384,7 @@ Friend Class AU1x6203
             If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On Synch, files in the working folder are still closed before returning. A
                 ' failure to close is returned instead of the Synch state.
-                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim closeState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
                     If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -384,7 +384,7 @@ Friend Class AU1x6422
             ' files before returning. Any other state returns at once with nothing closed.
             Select Case state.ReadyState
                 Case ReadyState.EnuReadyState.Ok
-                Case ReadyState.EnuReadyState.Ko
+                Case ReadyState.EnuReadyState.None
                     ' A failure while closing takes precedence over the original Failed state.
                     Dim closeState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If closeState.ReadyState <> ReadyState.EnuReadyState.Ok Then

@@ -301,7 +301,7 @@ Friend Class AU1x6102
             ' returned is Ok from the close, and the restore steps and MyBase.TestComplete are
             ' skipped.
             If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.KO Then
+                If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     oReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
                     If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -404,7 +404,7 @@ Friend Class AU1x6103
             If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' Si  la methode CommonTasks retourne Problem, cette erreur n'est pas bloquante. (cf legende - lot 3 ). Par contre l'erreur sera bloquante pour une autre methode
-                If ReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If ReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
 
                     ' Fermeture de tous les fichiers existants dans le répertoire de travail contenant les fichiers de l'utilisateur avant toute modification de sa part
                     Dim closeState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)

@@ -383,7 +383,7 @@ Friend Class AU1x6104
                 ' On Warning, files in the working folder are closed before the Warning itself
                 ' is returned. A failure while closing takes precedence and is returned
                 ' instead.
-                If rReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If rReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim rReadyStateClose As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If rReadyStateClose.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")

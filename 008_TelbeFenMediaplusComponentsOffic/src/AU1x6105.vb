@@ -470,7 +470,7 @@ Friend Class AU1x6105
             If returnValue.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' Only KoWithReplay closes the files in WorkingFolder before returning. Other
                 ' non-Ok states return and leave them as they are.
-                If returnValue.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If returnValue.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim closeValue As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If closeValue.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")

@@ -397,7 +397,7 @@ Friend Class AU1x6106 : Inherits AssignedUnitModel
             If ready.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 ' Files are closed only when CommonTasks reports IS_ERROR. Any other non-ready
                 ' state returns with the working files still open.
-                If ready.ReadyState = AssignedUnit.ReadyState.enuReadyState.Ko Then
+                If ready.ReadyState = AssignedUnit.ReadyState.enuReadyState.None Then
                     'On ferme ici tous les fichiers
                     Dim readyClose As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     ' If closing also fails, its state is returned instead of the original error

@@ -446,7 +446,7 @@ Friend Class AU1x6107
             If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only a Ko state still tries to close files in the working folder. Any other
                 ' non-Ok state returns at once without that cleanup.
-                If ret.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If ret.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     ' try to close the files even if the process did not run correctly
                     ret = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then

@@ -373,7 +373,7 @@ Friend Class AU1x6108
 
                 ' In the Compatibility state, files in the working folder are still closed before
                 ' the state is returned.
-                If uscResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If uscResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim closeResult As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If closeResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -372,7 +372,7 @@ Friend Class AU1x6110
             ' On a warning, files in the working folder are closed, but the warning itself is
             ' still returned. Any other non-Ok state returns without closing anything.
             If currentReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
-                If currentReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If currentReadyState.ReadyState = ReadyState.EnuReadyState.None Then
                     'Fermeture des fichiers ouverts
                     Dim closeReadyState As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
                     ' If closing fails, its state is returned instead of the original warning.

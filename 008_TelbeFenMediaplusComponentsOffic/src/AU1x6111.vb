@@ -472,7 +472,7 @@ Friend Class AU1x6111
             If testCompleteReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' Only when PreTest failed are the working files closed before returning.
                 ' Other non-Ok states return without restoring any settings.
-                If testCompleteReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
+                If testCompleteReadyState.ReadyState = ReadyState.EnuReadyState.None Then
                     'au cas ou la phase de PreTest se serait mal passe, on ferme le fichier de la methode
                     Dim closeReadyState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If closeReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then

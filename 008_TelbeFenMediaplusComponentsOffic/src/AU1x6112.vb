@@ -404,7 +404,7 @@ Friend Class AU1x6112
             If resTestComplete.ReadyState <> ABase.EnuReadyState.Ok Then
                 ' Only a Warning closes the files left in the working folder before returning.
                 ' Any other state that is not Ok is returned without closing anything.
-                If resTestComplete.ReadyState = ABase.EnuReadyState.Ko Then
+                If resTestComplete.ReadyState = ABase.EnuReadyState.None Then
                     Dim resCloseAll As ABase = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If resCloseAll.ReadyState <> ABase.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -334,7 +334,7 @@ Friend Class AU1x6114
                 ' Open files are closed only for the NotReady state. If that close fails, its
                 ' state is returned in place of rs. Other non-ready states return rs without
                 ' closing anything.
-                If rs.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If rs.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim rsClose As ReadyState = V2013.Access.AssignedUnits.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If rsClose.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace([GetType].ToString, "TestComplete")

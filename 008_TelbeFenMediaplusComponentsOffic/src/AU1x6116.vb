@@ -354,7 +354,7 @@ Friend Class AU1x6116
             If vteCurReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' On WarningQuestion, files in the working folder are closed before the warning is
                 ' returned. If closing fails, its state is returned instead of the warning.
-                If vteCurReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If vteCurReadyState.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim vteCloseReadyState As ReadyState
                     vteCloseReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If vteCloseReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then

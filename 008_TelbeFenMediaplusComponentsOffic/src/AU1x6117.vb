@@ -419,7 +419,7 @@ Friend Class AU1x6117
             ' this path. Only a NotOk state also closes the files in the working folder. Any
             ' other non-Ok state is returned unchanged.
             If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then
-                If (state.ReadyState = ReadyState.EnuReadyState.Ko) Then
+                If (state.ReadyState = ReadyState.EnuReadyState.None) Then
 
                     '''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
                     'Fermeture des fichiers

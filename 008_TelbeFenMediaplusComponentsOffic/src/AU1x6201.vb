@@ -375,7 +375,7 @@ Friend Class AU1x6201
             ' are closed. Any state other than failure or Success returns at once and skips every
             ' restore step below.
             Select Case iobjReadyState.ReadyState
-                Case Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko
+                Case Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None
                     ' On failure, files in the working folder are closed before settings are
                     ' restored and the working file is closed.
                     iobjReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)

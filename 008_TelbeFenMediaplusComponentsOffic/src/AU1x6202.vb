@@ -393,7 +393,7 @@ Friend Class AU1x6202
             If objReadystate.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' Only a Warning closes the working folder's files before returning. Any other
                 ' non-Ok state returns at once without closing them.
-                If objReadystate.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If objReadystate.ReadyState = ReadyState.EnuReadyState.None Then
                     'fermer tous les fichiers du répertoire de travail
                     Dim objCloseReadystate As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If objCloseReadystate.ReadyState <> ReadyState.EnuReadyState.Ok Then

@@ -593,7 +593,7 @@ Friend Class AU1x6204
                 ' When the common tasks report FileInUse, the files in the working folder are
                 ' closed. The original FileInUse state is still returned if that close
                 ' succeeds, and the close result is returned only if the close itself fails.
-                If functionReturnValue.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If functionReturnValue.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
 
 
                     'Fermeture des fichiers!

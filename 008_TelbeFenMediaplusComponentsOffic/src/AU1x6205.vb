@@ -400,7 +400,7 @@ Friend Class AU1x6205 : Inherits AssignedUnitModel
             If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' A NotReady result still closes all files in the working folder before returning.
                 ' Other non-Ready states return at once.
-                If myReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If myReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     myReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
                     If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")

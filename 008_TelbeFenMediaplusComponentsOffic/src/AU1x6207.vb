@@ -492,7 +492,7 @@ Friend Class AU1x6207
             If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' On Ko, the files in the working folder are still closed before returning. If
                 ' that close fails, its result is returned instead of the original Ko.
-                If result.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If result.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim closeResult As ReadyState
                     closeResult = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
                     If closeResult.ReadyState <> ReadyState.EnuReadyState.Ok Then

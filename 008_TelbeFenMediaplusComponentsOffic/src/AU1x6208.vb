@@ -407,7 +407,7 @@ Friend Class AU1x6208
             If Not ResultAction.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' In this state the files in the working folder are still closed before returning.
                 ' If that close fails, its result is returned instead of the original one.
-                If ResultAction.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If ResultAction.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim CloseResult As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If Not CloseResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")

@@ -410,7 +410,7 @@ Friend Class AU1x6209
             'selon lerésultat de la fonction
             If etatTest.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'si problème de pilotage en cours
-                If etatTest.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If etatTest.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim readyFermeture As Base.AssignedUnit.ReadyState
                     'on force la fermeture et les tâches communes pour ne pas propager l'erreur
                     readyFermeture = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)

@@ -288,7 +288,7 @@ Friend Class AU1x6210
             ' Only a Ko result still closes the files in the working folder before returning.
             ' Other non-Ok states return at once. If closing fails, its result is returned in
             ' place of the Ko.
-            If functionsResult.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+            If functionsResult.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                Dim myResult As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                If Not myResult.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                   TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -628,7 +628,7 @@ Friend Class AU1x6211
       If varReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
 
         ' Ko is the only state that triggers cleanup of the working folder here.
-        If varReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
+        If varReadyState.ReadyState = ReadyState.EnuReadyState.None Then
 
           'Ferme tous les documents du dossier de travail
           Dim varCloseReadyState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)

@@ -413,7 +413,7 @@ Friend Class AU1x6301
             If pioState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' CommonTasks reporting NotOk still needs the working files closed before
                 ' leaving.
-                If pioState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If pioState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     ' On NotOk the working folder is still cleared of open files before
                     ' returning; a failing close replaces the original state. Other non-Ok
                     ' states return without closing anything.

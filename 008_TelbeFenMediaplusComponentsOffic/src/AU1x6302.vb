@@ -431,7 +431,7 @@ Friend Class AU1x6302
 
             Dim r = My.Component.TestComplete.CommonTasks()
             If r.ReadyState <> ReadyState.EnuReadyState.Ok Then
-                If r.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If r.ReadyState = ReadyState.EnuReadyState.None Then
                     ' On Ko_User_Cancel, files left in the working folder are still closed
                     ' before returning. If that close fails, its state is returned in place of
                     ' the cancel. Any other failure is returned at once with nothing closed or

@@ -470,7 +470,7 @@ Friend Class AU1x6304
                 ' working folder before returning. If that close fails, its state is returned
                 ' instead of the original one. Any other non-Ok state returns at once, with no
                 ' cleanup.
-                If ReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If ReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim CloseReadyState As AssignedUnit.ReadyState
                     CloseReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If CloseReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then

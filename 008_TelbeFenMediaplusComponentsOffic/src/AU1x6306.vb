@@ -476,7 +476,7 @@ Friend Class AU1x6306
             ' On ReadyError, files in the working folder are still closed before the state is
             ' returned. Any other state that is not Ready is returned without cleanup.
             If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
-                If state.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If state.ReadyState = ReadyState.EnuReadyState.None Then
                     state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")

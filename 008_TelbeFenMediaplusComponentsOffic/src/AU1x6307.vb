@@ -495,7 +495,7 @@ Friend Class AU1x6307
 				' On NotReady, the working folder's files are closed first. In every case where
 				' CommonTasks is not NikReadySet, the method returns at this point and the restore
 				' steps below do not run in this call.
-				If lriResult.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then	'CloseAllFilesInJalralorFolders
+				If lriResult.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then	'CloseAllFilesInJalralorFolders
 
 					lriResult = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
 					If lriResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then

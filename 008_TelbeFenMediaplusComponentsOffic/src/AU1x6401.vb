@@ -420,7 +420,7 @@ Friend Class AU1x6401
             ' working folder and then carrying on. Ready carries on. Any other state aborts
             ' TestComplete before anything is restored.
             Select Case myReadyState.ReadyState
-                Case AssignedUnit.ReadyState.EnuReadyState.Ko
+                Case AssignedUnit.ReadyState.EnuReadyState.None
                     myReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -403,7 +403,7 @@ Friend Class AU1x6402
                 ' Only the Failed state closes the working folder's files first, and a failure
                 ' of that close is returned instead of the original state. Any other state
                 ' that is not Succeeded is returned without closing.
-                If state.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If state.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim closeState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
                     If closeState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")

@@ -358,7 +358,7 @@ Friend Class AU1x6403
                 ' Only a KoClose result closes the files in the working folder before returning;
                 ' other non-Ok results return at once. A failure while closing is returned in
                 ' place of the original state.
-                If state.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If state.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim closeState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If Not closeState.ReadyState = ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

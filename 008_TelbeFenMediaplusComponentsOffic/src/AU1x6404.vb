@@ -548,7 +548,7 @@ Friend Class AU1x6404
             ' When CommonTasks reports Error, files left open in the working folder are closed
             ' before the state is returned. Any other non-Ok state is returned as it is.
             If Not state.ReadyState = Assignedunit.ReadyState.EnuReadyState.Ok Then
-                If state.ReadyState = Assignedunit.ReadyState.EnuReadyState.Ko Then
+                If state.ReadyState = Assignedunit.ReadyState.EnuReadyState.None Then
                     state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
                     If Not state.ReadyState = Assignedunit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -429,7 +429,7 @@ Friend Class AU1x6405
             ' closeState is returned in place of the original state.
             If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' si code erreur, on ferme tous les fichiers
-                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim closeState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

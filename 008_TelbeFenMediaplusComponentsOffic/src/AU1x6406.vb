@@ -458,7 +458,7 @@ Friend Class AU1x6406
                 ' On NoBlackingError, the files in the working folder are still closed, and
                 ' then the original state is returned. If that closing fails, its state is
                 ' returned instead. In both cases, the parameter restores below are skipped.
-                If pcltReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If pcltReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim cltReadyState As AssignedUnit.ReadyState
                     cltReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If cltReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then

@@ -410,7 +410,7 @@ Friend Class AU1x6407
                 ' Only NotReady triggers closing the files in the working folder. If that
                 ' closing fails, its result is returned instead of the original one. Other
                 ' non-Ok states return with no cleanup here.
-                If result.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If result.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim closeResult As Base.AssignedUnit.ReadyState
                     closeResult = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If closeResult.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then

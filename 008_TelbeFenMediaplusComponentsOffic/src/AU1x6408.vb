@@ -426,7 +426,7 @@ Class AU1x6408
             If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' On an Error state, files left in the working folder are closed before returning.
                 ' If closing fails, that state is returned instead of the original one.
-                If ret.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If ret.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim retClose As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If retClose.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         FinTrace(Me.GetType.ToString, "TestComplete")

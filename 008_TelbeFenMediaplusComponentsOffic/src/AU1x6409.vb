@@ -456,7 +456,7 @@ Friend Class AU1x6409
             If stateRslt.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' Files in the working folder are closed only when the common tasks report Failed.
                 ' Any other non-Ok state is returned without closing them.
-                If stateRslt.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If stateRslt.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim stateRsltClose As ReadyState
                     stateRsltClose = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If stateRsltClose.ReadyState <> ReadyState.EnuReadyState.Ok Then

@@ -392,7 +392,7 @@ Friend Class AU1x6410
                 ' If CommonTasks returns Null, files in the working folder are still closed
                 ' before returning. Any other non-True state returns at once without closing
                 ' them. If that close also fails, its state is returned instead of Null.
-                If myReturnState.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If myReturnState.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim returnState As ReadyState
                     returnState = TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If returnState.ReadyState <> ReadyState.EnuReadyState.Ok Then

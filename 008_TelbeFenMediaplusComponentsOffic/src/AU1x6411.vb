@@ -379,7 +379,7 @@ Friend Class AU1x6411
                 ' The working folder is cleared of open files only when the common tasks
                 ' return Failed. Any other non-Ok state returns at once and leaves the files
                 ' open.
-                If (auState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko) Then
+                If (auState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None) Then
                     ' close all the opened files containing the JalralorFolders path
                     Dim auState2 As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If (auState2.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then

@@ -416,7 +416,7 @@ Friend Class AU1x6412
             ' non-Ok state returns at once.
             rsReturn = My.Component.TestComplete.CommonTasks()
             If rsReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                If rsReturn.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If rsReturn.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     rsReturn = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     ' If closing the files fails, its state replaces the Ko state returned to the
                     ' caller.

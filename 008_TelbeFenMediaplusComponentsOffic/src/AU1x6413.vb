@@ -354,7 +354,7 @@ Friend Class AU1x6413
             If Not IsValidated.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only an Unknown state still closes the files in the working folder before
                 ' returning. Any other non-validated state returns without closing them.
-                If IsValidated.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If IsValidated.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim closeState As AssignedUnit.ReadyState
                     closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If Not closeState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then

@@ -386,7 +386,7 @@ Friend Class AU1x6414
             If lclReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 ' On Ko, the working-folder files are still closed so nothing stays locked. A
                 ' failure to close takes precedence over the Ko state in what is returned.
-                If lclReadyState.ReadyState = AssignedUnit.ReadyState.enuReadyState.Ko Then
+                If lclReadyState.ReadyState = AssignedUnit.ReadyState.enuReadyState.None Then
                     Dim closeReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If closeReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -412,7 +412,7 @@ Friend Class AU1x6415
                 ' Only an error state triggers an attempt to close the working-folder files before
                 ' returning. Other states that are not OK return without closing anything. If that
                 ' close attempt fails, its result is returned in place of the original one.
-                If myReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If myReadyState.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim myCloseReadyState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If Not myCloseReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -405,7 +405,7 @@ Friend Class AU1x6417
             ' returned, unless the closing itself fails.
             If tmpReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 'Le test n'est pas réussi donc on peut fermer tous les fichiers
-                If tmpReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If tmpReadyState.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim result As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

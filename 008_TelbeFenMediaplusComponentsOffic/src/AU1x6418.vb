@@ -444,7 +444,7 @@ Friend Class AU1x6418
             If returnReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' On NotReady, the files in the working folder are closed first. If that close
                 ' fails, its state is returned instead of the CommonTasks state.
-                If returnReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If returnReadyState.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim closeReadyState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
                     If closeReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -548,7 +548,7 @@ Class AU1x6419
                 ' Only a NotReady state still closes the files in the working folder before
                 ' returning; a failed close takes precedence over the original state. Any
                 ' other non-Ok state returns without closing anything.
-                If myReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If myReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
 
                     Dim closeReadyState As AssignedUnit.ReadyState
 

@@ -417,7 +417,7 @@ Friend Class AU1x6420
 			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				' Even when the unit never finished initialising, files left in the working folder
 				' are closed. The original state is returned unless that closing itself fails.
-				If ru.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+				If ru.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.None Then
 					Dim ruClose As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
 					If ruClose.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 						Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -413,7 +413,7 @@ Class AU1x6421
             If rReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' On Nok the working folder's files are still closed before returning. Other
                 ' non-Ok states return without closing anything.
-                If rReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If rReadyState.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim closeReadyState As ReadyState = [My].Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If closeReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

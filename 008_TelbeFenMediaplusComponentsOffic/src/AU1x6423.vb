@@ -279,7 +279,7 @@ Class AU1x6423
                 ' Under Ko the working folder files are still forced closed. The
                 ' forced state is returned unless that closing fails, in which case the
                 ' closing state is returned instead.
-                If commonRdy.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If commonRdy.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim Rdy As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If Not Rdy.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")

@@ -577,7 +577,7 @@ Friend Class AU1x6501
                 ' folder before returning. If that closing fails, its state replaces the
                 ' original one, and any other non-Ready state returns without closing
                 ' anything.
-                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim closeState As AssignedUnit.ReadyState
                     closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
 

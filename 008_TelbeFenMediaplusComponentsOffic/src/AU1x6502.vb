@@ -492,7 +492,7 @@ Friend Class AU1x6502
                 ' On Restart, the files in the working folder are closed before returning, so the
                 ' restarted step does not find the working copy still held open. Any other
                 ' non-Accept state returns without closing files or restoring settings.
-                If rValue.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If rValue.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim closeValue As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If closeValue.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

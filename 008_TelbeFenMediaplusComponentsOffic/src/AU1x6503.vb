@@ -405,7 +405,7 @@ Friend Class AU1x6503
             If Not (pResult.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 ' On KO the working folder is still cleared before returning. If that clearing
                 ' fails, its state is returned instead of the original KO.
-                If pResult.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If pResult.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim pResultClose As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If Not (pResultClose.ReadyState = ReadyState.EnuReadyState.Ok) Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

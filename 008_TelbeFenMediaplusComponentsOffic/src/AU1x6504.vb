@@ -618,7 +618,7 @@ Friend Class AU1x6504
                 ' Even when CommonTasks reports Cancel, the working folder's files are still
                 ' closed. The Cancel state is then returned, unless closing fails, in which case
                 ' the closing state is returned instead.
-                If retState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If retState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim closeState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If Not closeState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -474,7 +474,7 @@ Friend Class AU1x6505
             If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' Ok_HideNextSteps still closes the working folder's files before returning. Any
                 ' other non-Ok state is returned as is.
-                If rs.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If rs.ReadyState = ReadyState.EnuReadyState.None Then
                     rs = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

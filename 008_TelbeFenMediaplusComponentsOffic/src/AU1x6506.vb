@@ -350,7 +350,7 @@ Friend Class AU1x6506
             If (ReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 ' For a Default state, files left open in the working folder are closed before
                 ' that state is returned. Any other non-Ok state is returned directly.
-                If (ReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko) Then
+                If (ReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None) Then
                     ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If (ReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")

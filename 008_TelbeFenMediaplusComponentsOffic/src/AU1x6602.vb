@@ -398,7 +398,7 @@ Friend Class AU1x6602
             If tempReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On Ko, the files in the working folder are still closed. If closing fails, that
                 ' failure is returned in place of the original Ko.
-                If tempReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If tempReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim closeReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If closeReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -668,7 +668,7 @@ Friend Class AU1x6603
                 ' Only ReadyState_False still closes the files in the working folder before
                 ' returning. Any other state that is not True is returned without that
                 ' cleanup.
-                If state.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If state.ReadyState = ReadyState.EnuReadyState.None Then
                     state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")

@@ -433,7 +433,7 @@ Friend Class AU1x6604
                 ' Only a Failed state triggers closing the files in the working folder. If
                 ' that close also fails, its state is returned instead of the original one.
                 ' Other non-Ok states return without closing anything.
-                If etReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If etReadyState.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim resultclose As ReadyState
                     ' Uses the same working folder that PreInit emptied and Init copied into.
                     resultclose = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)

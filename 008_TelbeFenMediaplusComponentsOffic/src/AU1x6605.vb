@@ -504,7 +504,7 @@ Friend Class AU1x6605
             If pioReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 ' On Ko the files in the working folder are still closed before
                 ' returning. Any other non-READY state returns at once and leaves them open.
-                If pioReadyState.ReadyState = AssignedUnit.ReadyState.enuReadyState.Ko Then
+                If pioReadyState.ReadyState = AssignedUnit.ReadyState.enuReadyState.None Then
                     Dim etatFermetureFichiers As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If Not etatFermetureFichiers.ReadyState = AssignedUnit.ReadyState.enuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

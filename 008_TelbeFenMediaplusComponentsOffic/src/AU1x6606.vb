@@ -644,7 +644,7 @@ Friend Class AU1x6606
             If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' A NotReady result still closes files left in the working folder before
                 ' returning. Any other non-Ready state returns without closing them.
-                If rs.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If rs.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim rsClose As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
                     If rsClose.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")

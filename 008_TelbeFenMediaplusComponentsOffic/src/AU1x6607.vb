@@ -457,7 +457,7 @@ Friend Class AU1x6607
                 ' On Cancel, the working folder files are still closed before leaving. If that
                 ' closing fails, its state is returned instead of Cancel. Other non-Ok states
                 ' return without closing anything.
-                If _readyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If _readyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim _closeState As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
                     _closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If _closeState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then

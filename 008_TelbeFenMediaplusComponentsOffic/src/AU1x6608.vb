@@ -455,7 +455,7 @@ Friend Class AU1x6608
       If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
         ' Only a NOK state closes the files left open in the working folder before returning. Any
         ' other non-OK state returns with them as they are.
-        If result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+        If result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
 
           'Fermeture de tous les fichiers ouverts dans le dossier de travail
 

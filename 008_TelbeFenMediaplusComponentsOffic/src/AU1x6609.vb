@@ -688,7 +688,7 @@ Class AU1x6609
                    ' A skipped unit still closes the files left in the working folder. If that
                    ' close fails, its result is returned instead of Ko. Neither database nor
                    ' user parameters are restored on this path.
-                   If (udtResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko) Then
+                   If (udtResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None) Then
                        Dim udtCloseResult As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                        If (udtCloseResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                            Tools.TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")

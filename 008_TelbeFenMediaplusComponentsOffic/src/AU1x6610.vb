@@ -414,7 +414,7 @@ Friend Class AU1x6610
             If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' Only on a Warning are the working-folder files closed before the state is
                 ' returned. Any other non-Ready state returns with the files left as they are.
-                If state.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If state.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim closeState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
                     If closeState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

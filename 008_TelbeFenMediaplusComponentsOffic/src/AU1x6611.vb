@@ -534,7 +534,7 @@ Friend Class AU1x6611
             ' nothing closed.
             state = My.Component.TestComplete.CommonTasks()
             If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     'close all files in the folder WorkingFolder
                     Dim closeFilesState As AssignedUnit.ReadyState
                     closeFilesState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)

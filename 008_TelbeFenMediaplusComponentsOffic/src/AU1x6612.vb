@@ -629,7 +629,7 @@ Inherits AssignedUnitModel
          If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
             ' When the common tasks ask for correction, files in the working folder are still
             ' closed, but the common result is returned either way.
-            If myReturn.ReadyState = ReadyState.EnuReadyState.Ko Then
+            If myReturn.ReadyState = ReadyState.EnuReadyState.None Then
                myReturn = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
                If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
                   TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")

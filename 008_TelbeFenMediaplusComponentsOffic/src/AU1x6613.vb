@@ -398,7 +398,7 @@ Friend Class AU1x6613
                 ' A warning from CommonTasks still closes the files in the working folder before
                 ' returning. If that close fails, its state is returned instead of the warning.
                 ' Any other non-OK state returns immediately with nothing closed.
-                If auState.ReadyState = FrameWork.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If auState.ReadyState = FrameWork.AssignedUnit.ReadyState.EnuReadyState.None Then
                     auState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
                     If auState.ReadyState <> FrameWork.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

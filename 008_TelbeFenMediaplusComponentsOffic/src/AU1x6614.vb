@@ -397,7 +397,7 @@ Friend Class AU1x6614
             Select Case res.ReadyState
                 Case Base.AssignedUnit.ReadyState.EnuReadyState.Ok
                     'nothing to do
-                Case Base.AssignedUnit.ReadyState.EnuReadyState.Ko
+                Case Base.AssignedUnit.ReadyState.EnuReadyState.None
                     res = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If res.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -410,7 +410,7 @@ Class AU1x6615
                 ' After a serious error, the files in the working folder are closed before
                 ' returning. If that cleanup also fails, its state is returned and the original
                 ' serious error state is dropped.
-                If lars.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If lars.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim larsJalralor As Base.AssignedUnit.ReadyState
                     larsJalralor = TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If larsJalralor.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then

@@ -571,7 +571,7 @@ Friend Class AU1x6616
             If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 'Gestion de cas particulier permettant de renvoyer un ReadyState personnalisé
-                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     ' On NotReady the files in the working folder are still closed before
                     ' leaving. If closing fails, its state is returned instead of the original
                     ' one. Other non-Ready states return without closing anything.

@@ -412,7 +412,7 @@ Friend Class AU1x6617
                 ' Only a NotReady state leads to closing the files in the working folder. Any
                 ' other non-ready state is returned with the files left as they are. If the
                 ' close fails, its state is returned instead of the original one.
-                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
 
                     Dim closeState As AssignedUnit.ReadyState
                     closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)

@@ -574,7 +574,7 @@ Friend Class AU1x6618
             If rs.ReadyState <> enuReadyState.Ok Then
                 ' Only a ReadyFailed state triggers closing files in the working folder before
                 ' returning. Other non-success states return straight away.
-                If rs.ReadyState = enuReadyState.Ko Then
+                If rs.ReadyState = enuReadyState.None Then
                     Dim rsClose As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     ' If closing fails, its state is returned in place of the original CommonTasks
                     ' state.

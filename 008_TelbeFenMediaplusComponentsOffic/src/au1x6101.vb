@@ -337,7 +337,7 @@ Friend Class AU1x6101
                 ' On Ko, files in the working folder are still closed before the
                 ' warning is returned. On any other non-OK state, it is returned at once. In
                 ' both cases the parameter restores below are skipped.
-                If etb.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If etb.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
 
                     Dim eta = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
                     If eta.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then

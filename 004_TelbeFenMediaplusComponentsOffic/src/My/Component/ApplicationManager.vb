@@ -6,7 +6,6 @@ Imports TelbeFen.Mediaplus.Client.Plugin.Base.V1
 Imports TelbeFen.Mediaplus.Client.Plugin.Base.V1.Forms
 Imports TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit
 Imports TelbeFen.Common.Exceptions
-Imports TelbeFen.Mediaplus.Components.Office.V2016.Access.AssignedUnits.Tools
 
 Imports AccessInterop = Microsoft.Office.Interop.Access
 
@@ -48,7 +47,6 @@ Namespace My.Component
             ''' IsApplicationAlive returns NotCreated, HasExited, IsBusy, NotVisible or Ok, testing
             ''' them in that order.
             ''' </summary>
-            None
             NotCreated
             HasExited
             NotVisible

@@ -148,7 +148,7 @@ Namespace Global.Microsoft.Office.Interop.Access
             If database IsNot Nothing Then Throw New COMException("You already have the database open.", &H800A1EBB)
             If File.Exists(filepath) Then Throw New COMException("The database already exists.", &H800A1EBC)
             database = New Database(filepath, True)
-            database.CreateCatalog()
+            database.CreateCatalog(If(FileFormat Is Nothing, 0, CInt(FileFormat)))
         End Sub
 
         Public Sub CloseCurrentDatabase()

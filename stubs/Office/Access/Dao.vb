@@ -48,6 +48,7 @@ Namespace Global.Microsoft.Office.Interop.Access.Dao
             End Get
         End Property
 
+        ''' <summary>Nothing to bring up to date: a collection is read from the file each time it is asked for.</summary>
         Public Sub Refresh()
         End Sub
 
@@ -141,10 +142,16 @@ Namespace Global.Microsoft.Office.Interop.Access.Dao
             Return File.GetCreationTime(Name)
         End Function
 
-        ''' <summary>The database engine version of an .accdb file.</summary>
+        ''' <summary>
+        ''' The version of the format the database was created in, kept in MSysProperties as the
+        ''' password is (CreateCatalog): Jet 4.0 for the .mdb formats, ACE 12.0 for .accdb. A file
+        ''' made elsewhere has the one its extension names.
+        ''' </summary>
         Public ReadOnly Property Version As String
             Get
-                Return "14.0"
+                Dim kept As Object = If(HasTable("MSysProperties"), Scalar("SELECT Value FROM MSysProperties WHERE Object = '*' AND Name = 'Version'"), Nothing)
+                If kept IsNot Nothing Then Return CStr(kept)
+                Return If(String.Equals(Path.GetExtension(Name), ".mdb", StringComparison.OrdinalIgnoreCase), "4.0", "12.0")
             End Get
         End Property
 
@@ -198,16 +205,16 @@ Namespace Global.Microsoft.Office.Interop.Access.Dao
                     Dim container As New Container With {.Name = kind}
                     Dim type As Access.AcObjectType = If(kind = "Forms", Access.AcObjectType.acForm, Access.AcObjectType.acReport)
                     For Each name As String In ObjectNames(type)
-                        container.Documents.Add(New Document With {.Name = name, .Container = kind})
+                        container.Documents.Add(New Document With {.Name = name})
                     Next
                     all.Add(container)
                 Next
                 Dim tables As New Container With {.Name = "Tables"}
                 For Each t As TableDef In TableDefs
-                    tables.Documents.Add(New Document With {.Name = t.Name, .Container = "Tables"})
+                    tables.Documents.Add(New Document With {.Name = t.Name})
                 Next
                 For Each q As QueryDef In QueryDefs
-                    tables.Documents.Add(New Document With {.Name = q.Name, .Container = "Tables"})
+                    tables.Documents.Add(New Document With {.Name = q.Name})
                 Next
                 all.Add(tables)
                 Return all
@@ -260,9 +267,17 @@ Namespace Global.Microsoft.Office.Interop.Access.Dao
             Run("INSERT INTO MSysProperties (Object, Field, Name, Value) VALUES ('*', '', 'Password', @p)", newPassword)
         End Sub
 
-        ''' <summary>The system table that lists the database's objects (Access creates it with the file).</summary>
-        Friend Sub CreateCatalog()
+        ''' <summary>
+        ''' The system table that lists the database's objects (Access creates it with the file). A new
+        ''' file also keeps the version of the format it is created in (AcNewDatabaseFormat: 9 and 10,
+        ''' the Access 2000 and 2002-2003 .mdb formats; 12, .accdb; 0, the default, leaves it to the
+        ''' file's extension).
+        ''' </summary>
+        Friend Sub CreateCatalog(Optional ByVal format As Integer = 0)
             Run("CREATE TABLE IF NOT EXISTS MSysObjects (Type INTEGER, Name TEXT, DateCreate TEXT, DateUpdate TEXT, Definition TEXT, Flags INTEGER)")
+            If format = 0 Then Return
+            Run("CREATE TABLE IF NOT EXISTS MSysProperties (Object TEXT, Field TEXT, Name TEXT, Value)")
+            Run("INSERT INTO MSysProperties (Object, Field, Name, Value) VALUES ('*', '', 'Version', @p)", If(format = 12, "12.0", "4.0"))
         End Sub
 
         ''' <summary>Closes the file (the application does, when it closes its database).</summary>
@@ -742,7 +757,10 @@ Namespace Global.Microsoft.Office.Interop.Access.Dao
             If Not NoMatch Then MoveTo(found)
         End Sub
 
+        ''' <summary>A closed recordset holds no rows.</summary>
         Public Sub Close()
+            data.Clear()
+            MoveTo(0)
         End Sub
 
         Private Sub MoveTo(ByVal row As Integer)
@@ -786,7 +804,6 @@ Namespace Global.Microsoft.Office.Interop.Access.Dao
 
     Public Class Document
         Public Property Name As String
-        Public Property Container As String
     End Class
 
 End Namespace

@@ -8,13 +8,7 @@ Namespace Global.Microsoft.Office.Interop.Access
         acQuery = 1
         acForm = 2
         acReport = 3
-        acMacro = 4
-        acModule = 5
         acDataAccessPage = 6
-        acServerView = 7
-        acDiagram = 8
-        acStoredProcedure = 9
-        acFunction = 10
     End Enum
 
     Public Enum AcView
@@ -22,7 +16,6 @@ Namespace Global.Microsoft.Office.Interop.Access
         acViewDesign = 1
         acViewPreview = 2
         acViewPivotTable = 3
-        acViewPivotChart = 4
         acViewReport = 5
         acViewLayout = 6
         acDesign = 1
@@ -31,11 +24,8 @@ Namespace Global.Microsoft.Office.Interop.Access
     Public Enum AcFormView
         acNormal = 0
         acDesign = 1
-        acPreview = 2
         acFormDS = 3
         acFormPivotTable = 4
-        acFormPivotChart = 5
-        acLayout = 6
     End Enum
 
     Public Enum AcCurrentView
@@ -43,7 +33,6 @@ Namespace Global.Microsoft.Office.Interop.Access
         acCurViewFormBrowse = 1
         acCurViewDatasheet = 2
         acCurViewPivotTable = 3
-        acCurViewPivotChart = 4
         acCurViewPreview = 5
         acCurViewReportBrowse = 6
         acCurViewLayout = 7
@@ -57,27 +46,18 @@ Namespace Global.Microsoft.Office.Interop.Access
         acPageFooter = 4
         acGroupLevel1Header = 5
         acGroupLevel1Footer = 6
-        acGroupLevel2Header = 7
-        acGroupLevel2Footer = 8
     End Enum
 
     Public Enum AcOpenDataMode
-        acAdd = 0
         acEdit = 1
-        acReadOnly = 2
     End Enum
 
     Public Enum AcFormOpenDataMode
         acFormPropertySettings = -1
-        acFormAdd = 0
-        acFormEdit = 1
-        acFormReadOnly = 2
     End Enum
 
     Public Enum AcWindowMode
         acWindowNormal = 0
-        acHidden = 1
-        acIcon = 2
         acDialog = 3
     End Enum
 
@@ -89,36 +69,15 @@ Namespace Global.Microsoft.Office.Interop.Access
 
     Public Enum AcControlType
         acLabel = 100
-        acRectangle = 101
         acLine = 102
-        acImage = 103
-        acCommandButton = 104
         acOptionButton = 105
-        acCheckBox = 106
         acOptionGroup = 107
-        acBoundObjectFrame = 108
         acTextBox = 109
-        acListBox = 110
         acComboBox = 111
         acSubform = 112
-        acObjectFrame = 114
-        acPageBreak = 118
-        acCustomControl = 119
-        acToggleButton = 122
-        acTabCtl = 123
-        acPage = 124
     End Enum
 
     Public Enum AcSysCmdAction
-        acSysCmdInitMeter = 1
-        acSysCmdUpdateMeter = 2
-        acSysCmdRemoveMeter = 3
-        acSysCmdSetStatus = 4
-        acSysCmdClearStatus = 5
-        acSysCmdRuntime = 6
-        acSysCmdAccessVer = 7
-        acSysCmdIniFile = 8
-        acSysCmdAccessDir = 9
         acSysCmdGetObjectState = 10
     End Enum
 
@@ -126,12 +85,9 @@ Namespace Global.Microsoft.Office.Interop.Access
     Public Enum AcObjState
         acObjStateOpen = 1
         acObjStateDirty = 2
-        acObjStateNew = 4
     End Enum
 
     Public Enum AcSearchDirection
-        acUp = 0
-        acDown = 1
         acSearchAll = 2
     End Enum
 
@@ -148,20 +104,11 @@ Namespace Global.Microsoft.Office.Interop.Access
 
     Public Enum AcFormatConditionOperator
         acBetween = 0
-        acNotBetween = 1
-        acEqual = 2
-        acNotEqual = 3
-        acGreaterThan = 4
-        acLessThan = 5
         acGreaterThanOrEqual = 6
-        acLessThanOrEqual = 7
     End Enum
 
     Public Enum AcFormatConditionType
         acFieldValue = 0
-        acExpression = 1
-        acFieldHasFocus = 2
-        acDataBar = 3
     End Enum
 
 End Namespace
@@ -177,30 +124,19 @@ Namespace Global.Microsoft.Office.Interop.Access.Dao
         dbSingle = 6
         dbDouble = 7
         dbDate = 8
-        dbBinary = 9
         dbText = 10
-        dbLongBinary = 11
         dbMemo = 12
         dbGUID = 15
-        dbBigInt = 16
         dbDecimal = 20
     End Enum
 
     Public Enum FieldAttributeEnum
-        dbFixedField = 1
-        dbVariableField = 2
         dbAutoIncrField = 16
-        dbUpdatableField = 32
-        dbSystemField = 8192
-        dbHyperlinkField = 32768
     End Enum
 
     Public Enum RecordsetTypeEnum
         dbOpenTable = 1
-        dbOpenDynaset = 2
         dbOpenSnapshot = 4
-        dbOpenForwardOnly = 8
-        dbOpenDynamic = 16
     End Enum
 
     Public Enum RelationAttributeEnum
@@ -218,9 +154,6 @@ Namespace Global.Microsoft.Office.Interop.Access.Dao
         dbQDDL = 96
         dbQSQLPassThrough = 112
         dbQSetOperation = 128
-        dbQSPTBulk = 144
-        dbQCompound = 160
-        dbQProcedure = 224
         dbQAction = 240
     End Enum
 

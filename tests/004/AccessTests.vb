@@ -145,6 +145,18 @@ Public Class AccessTests
     End Sub
 
     <Fact>
+    Public Sub TestComplete_ClosesTheExerciseFolderWhenTheLearnerClosedAccess()
+        Dim manager = Start("1x8101")
+        Dim notes As String = Path.Combine(Path.GetDirectoryName(WorkingDatabase), "Notes.txt")
+        File.WriteAllText(notes, "the learner's own file")
+        Access.Quit()
+        Assert.True(manager.Quit())
+        Assert.Contains("TestComplete: None", run.Output.ToString())
+        Assert.False(File.Exists(notes))
+        Assert.True(File.Exists(WorkingDatabase))
+    End Sub
+
+    <Fact>
     Public Sub PreTest_RefusesARecordBeingEdited()
         Dim manager = Start("1x8101")
         OpenWorkingDatabase().DoCmd.OpenForm("F_Saisie")

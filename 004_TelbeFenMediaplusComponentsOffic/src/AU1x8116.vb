@@ -308,7 +308,7 @@ Friend Class AU1x8116
                 ' Only when the failed state's numeric value is 0 are the working folder's files
                 ' closed first. If that call returns anything other than 1, its state is returned
                 ' in place of the original.
-                If result.ReadyState = enuState.None Then
+                If result.ReadyState = 0 Then
                     Dim _result As ReadyState
                     _result = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If _result.ReadyState <> 1 Then

@@ -466,7 +466,7 @@ Friend Class AU1x8303
                 ' When common tasks report state 0, files in the working folder are still
                 ' closed before returning; any other not-ready state returns at once without
                 ' closing them.
-                If RS.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
+                If RS.ReadyState = 0 Then
                     ' Its result replaces the common tasks' state only when closing fails.
                     Dim closeRS As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If closeRS.ReadyState <> 1 Then

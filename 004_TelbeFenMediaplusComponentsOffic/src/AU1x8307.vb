@@ -543,7 +543,7 @@ Friend Class AU1x8307
                 ' Only a state of 0 leads to closing the files in the working folder. Other
                 ' non-ready states return with the files left as they are. If closing fails,
                 ' its state is returned instead of the 0.
-                If readyStateReturned.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
+                If readyStateReturned.ReadyState = 0 Then
                     readyStateReturned = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If readyStateReturned.ReadyState <> 1 Then
                         TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")

@@ -503,7 +503,7 @@ Class AU1x8503
                 ' A common-task state of 0 still closes the files left in the working folder
                 ' before returning. Any other state other than 1 returns straight away without
                 ' closing anything.
-                If ReadyStateVar.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
+                If ReadyStateVar.ReadyState = 0 Then
                     ' The working folder is the same one PreInit emptied and Init copied the
                     ' database into.
                     Dim ReadyStateVarClose As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)

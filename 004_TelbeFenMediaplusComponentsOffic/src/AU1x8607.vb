@@ -431,7 +431,7 @@ Class AU1x8607
             If rdstate.ReadyState <> 1 Then
                 ' A state of 0 from CommonTasks still closes the files in the working folder
                 ' before returning. Any other failing state returns without closing them.
-                If rdstate.ReadyState = ReadyState.EnuReadyState.None Then
+                If rdstate.ReadyState = 0 Then
                     Dim rdstateClose As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     If rdstateClose.ReadyState <> 1 Then
                         TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")

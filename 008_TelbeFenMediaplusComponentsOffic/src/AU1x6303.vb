@@ -518,7 +518,7 @@ Class AU1x6303
             ' returning. If that cleanup fails, its state is returned instead of the original
             ' one. Any other value except 1 returns at once without cleanup.
             If lioReadyState.ReadyState <> 1 Then
-                If lioReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
+                If lioReadyState.ReadyState = 0 Then
                     Dim lioReadyState2 As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
                     If lioReadyState2.ReadyState <> 1 Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

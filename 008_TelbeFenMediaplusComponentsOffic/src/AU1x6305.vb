@@ -361,7 +361,7 @@ Friend Class AU1x6305
             ' When the common task result is not 1, a value of 0 still closes the files in the
             ' working folder before returning. Any other value returns at once.
             If reply.ReadyState <> 1 Then
-                If reply.ReadyState = ReadyState.EnuReadyState.None Then
+                If reply.ReadyState = 0 Then
                    reply = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                    If reply.ReadyState <> 1 Then
                       TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

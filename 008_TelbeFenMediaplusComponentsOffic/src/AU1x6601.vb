@@ -432,7 +432,7 @@ Friend Class AU1x6601
             If r.ReadyState <> 1 Then
                 ' A state of 0 from CommonTasks still closes files in the working folder. If
                 ' that closing fails, its own state is returned instead of r.
-                If r.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.None Then
+                If r.ReadyState = 0 Then
                     Dim closeState As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
                     If closeState.ReadyState <> 1 Then
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -9,7 +9,8 @@ Namespace Global.TelbeFen.Mediaplus.Client.Plugin.Base.V1.AssignedUnit
     ''' <summary>
     ''' An assigned unit: the client gives it its resources (SetResource) and paths, then runs its
     ''' phases in order: PreInit, Init, InitComplete, (the learner works), PreTest, Test, TestComplete.
-    ''' Each phase of the base succeeds.
+    ''' Each phase of the base succeeds; the base Test gives the result of a success, for the units
+    ''' that check the learner's work in PreTest.
     ''' </summary>
     Public MustInherit Class Manager
 
@@ -78,7 +79,9 @@ Namespace Global.TelbeFen.Mediaplus.Client.Plugin.Base.V1.AssignedUnit
             Return New ReadyState(ReadyState.EnuReadyState.Ok)
         End Function
 
+        ''' <summary>The learner's work passed PreTest's checks: the result of a success.</summary>
         Public Overridable Function Test(ByRef result As Result) As ReadyState
+            result = New Result With {.Score = 100, .Message = pioResources.HtmlWellDone}
             Return New ReadyState(ReadyState.EnuReadyState.Ok)
         End Function
 

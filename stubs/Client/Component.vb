@@ -47,12 +47,12 @@ Namespace Global.TelbeFen.Mediaplus.Client.Plugin.Base.V1.Component
         Implements IDisposable
 
         Protected pioPaths As Paths
-        Private pioConfiguration As ComponentConfiguration
         Private pioConfig As ComponentConfiguration
         Private pioResources As V1.ResourceManager
         Private pioCurrentAU As V1.AssignedUnit.Manager
         Private pioFactory As V1.AssignedUnit.Factory
         Private pioIndex As Integer
+        Private pioStarted As Boolean
         Private pioCompleted As Boolean = True
         Private pioQuitted As Boolean
 
@@ -97,7 +97,7 @@ Namespace Global.TelbeFen.Mediaplus.Client.Plugin.Base.V1.Component
             End Get
         End Property
 
-        ''' <summary>True once the learner has quit.</summary>
+        ''' <summary>True once the component has ended: the learner quit, or a phase's state ended it.</summary>
         Public ReadOnly Property Quitted As Boolean
             Get
                 Return pioQuitted
@@ -108,16 +108,16 @@ Namespace Global.TelbeFen.Mediaplus.Client.Plugin.Base.V1.Component
 
         ''' <summary>Reads the configuration, sets the paths and starts the first assigned unit.</summary>
         Public Sub Start(ByVal configuration As ComponentConfiguration)
-            pioConfiguration = configuration
+            pioConfig = configuration
             GetConfiguration()
             SetPaths()
             pioIndex = 0
             StartCurrentAU()
         End Sub
 
-        ''' <summary>Tests the current assigned unit, then completes it; True when it was tested.</summary>
+        ''' <summary>Tests the current assigned unit, then completes it; True when it was tested. Only an assigned unit that started and has not completed is tested.</summary>
         Public Function TestCurrentAU() As Boolean
-            If pioCurrentAU Is Nothing Then Return False
+            If pioCurrentAU Is Nothing OrElse Not pioStarted OrElse pioCompleted Then Return False
             If Not ManageTestCurrentAU() Then Return False
             ManageTestCompleteCurrentAU()
             Return True
@@ -133,7 +133,7 @@ Namespace Global.TelbeFen.Mediaplus.Client.Plugin.Base.V1.Component
 
         ''' <summary>Asks to quit; True when the component has quit.</summary>
         Public Function Quit() As Boolean
-            FormsManagerOnQuit()
+            RunHook(AddressOf FormsManagerOnQuit)
             Return pioQuitted
         End Function
 
@@ -143,7 +143,7 @@ Namespace Global.TelbeFen.Mediaplus.Client.Plugin.Base.V1.Component
 
         ''' <summary>Loads the configuration the client was started with.</summary>
         Protected Overridable Sub GetConfiguration()
-            pioConfig = If(pioConfiguration, New ComponentConfiguration())
+            If pioConfig Is Nothing Then pioConfig = New ComponentConfiguration()
             V1.ResourceManager.ResourceFolder = If(pioConfig.ResourceFolder, "")
             pioResources = New V1.ResourceManager(V1.ResourceManager.BaseTableName, Me.GetType().Assembly)
         End Sub
@@ -165,15 +165,15 @@ Namespace Global.TelbeFen.Mediaplus.Client.Plugin.Base.V1.Component
 
         ''' <summary>PreTest then Test; True when the assigned unit was tested.</summary>
         Protected Overridable Function ManageTestCurrentAU() As Boolean
-            If Not RunPhase("PreTest", Function() pioCurrentAU.PreTest()) Then Return False
+            If RunPhase("PreTest", Function() pioCurrentAU.PreTest()) <> ReadyState.EnuReadyState.Ok Then Return False
             Dim result As Result = Nothing
-            If Not RunPhase("Test", Function() pioCurrentAU.Test(result)) Then Return False
+            If RunPhase("Test", Function() pioCurrentAU.Test(result)) <> ReadyState.EnuReadyState.Ok Then Return False
             RaiseEvent Tested(If(result, New Result()))
             Return True
         End Function
 
         Protected Overridable Function ManageTestCompleteCurrentAU() As Boolean
-            pioCompleted = RunPhase("TestComplete", Function() pioCurrentAU.TestComplete())
+            pioCompleted = RunPhase("TestComplete", Function() pioCurrentAU.TestComplete()) = ReadyState.EnuReadyState.Ok
             Return pioCompleted
         End Function
 
@@ -183,10 +183,15 @@ Namespace Global.TelbeFen.Mediaplus.Client.Plugin.Base.V1.Component
             StartCurrentAU()
         End Sub
 
-        ''' <summary>Quits when BeforeQuit allows it (the assigned unit completed, its application hidden), else shows its message.</summary>
+        ''' <summary>
+        ''' Quits when BeforeQuit allows it (the assigned unit completed, its application hidden), else shows
+        ''' its message. With no current assigned unit, or when BeforeQuit throws (reported), it quits.
+        ''' </summary>
         Protected Overridable Sub FormsManagerOnQuit()
             Dim content As MessageBoxContent = Nothing
-            If BeforeQuit(content) Then
+            Dim allowed As Boolean = True
+            If pioCurrentAU IsNot Nothing Then RunHook(Sub() allowed = BeforeQuit(content))
+            If allowed Then
                 CompleteCurrentAU()
                 If pioCurrentAU IsNot Nothing Then RunHook(AddressOf HideApplication)
                 pioQuitted = True
@@ -222,9 +227,15 @@ Namespace Global.TelbeFen.Mediaplus.Client.Plugin.Base.V1.Component
 
 #End Region
 
-        ''' <summary>Creates the current assigned unit and runs PreInit, Init and InitComplete; shows the application when all succeed.</summary>
+        ''' <summary>
+        ''' Creates the current assigned unit and runs PreInit, Init and InitComplete; shows the application
+        ''' when all succeed. A phase that answers ShowDialogAndImmediateExit ends the component at once,
+        ''' ShowDialogAndExit after TestComplete; ShowDialogAndGoToNextAU goes to the next assigned unit;
+        ''' another state leaves the assigned unit current.
+        ''' </summary>
         Private Sub StartCurrentAU()
             pioCurrentAU = Nothing
+            pioStarted = False
             pioCompleted = True
             If pioIndex >= pioConfig.AssignedUnits.Count Then Return
             Dim id As String = pioConfig.AssignedUnits(pioIndex)
@@ -239,14 +250,24 @@ Namespace Global.TelbeFen.Mediaplus.Client.Plugin.Base.V1.Component
             End Try
             pioCompleted = False
             RunHook(AddressOf SuspendApplicationLayout)
-            Dim ready As Boolean = RunPhase("PreInit", Function() pioCurrentAU.PreInit()) AndAlso
-                                   RunPhase("Init", Function() pioCurrentAU.Init()) AndAlso
-                                   RunPhase("InitComplete", Function() pioCurrentAU.InitComplete())
+            Dim state As ReadyState.EnuReadyState = RunPhase("PreInit", Function() pioCurrentAU.PreInit())
+            If state = ReadyState.EnuReadyState.Ok Then state = RunPhase("Init", Function() pioCurrentAU.Init())
+            If state = ReadyState.EnuReadyState.Ok Then state = RunPhase("InitComplete", Function() pioCurrentAU.InitComplete())
             RunHook(AddressOf ResumeApplicationLayout)
-            If ready Then
-                RunHook(AddressOf ShowApplication)
-                RunHook(AddressOf SetFocusApplication)
-            End If
+            Select Case state
+                Case ReadyState.EnuReadyState.Ok
+                    pioStarted = True
+                    RunHook(AddressOf ShowApplication)
+                    RunHook(AddressOf SetFocusApplication)
+                Case ReadyState.EnuReadyState.ShowDialogAndImmediateExit
+                    pioCompleted = True
+                    pioQuitted = True
+                Case ReadyState.EnuReadyState.ShowDialogAndExit
+                    CompleteCurrentAU()
+                    pioQuitted = True
+                Case ReadyState.EnuReadyState.ShowDialogAndGoToNextAU
+                    ManageGoToNextAU()
+            End Select
         End Sub
 
         ''' <summary>Runs a notification of the component; an exception is reported through ExceptionThrown.</summary>
@@ -284,20 +305,20 @@ Namespace Global.TelbeFen.Mediaplus.Client.Plugin.Base.V1.Component
 
         ''' <summary>
         ''' Runs a phase: its state is reported and its message shown; an exception is reported through
-        ''' ExceptionThrown. True when the phase succeeded.
+        ''' ExceptionThrown (the phase failed: Ko). Answers the phase's state.
         ''' </summary>
-        Private Function RunPhase(ByVal phase As String, ByVal run As Func(Of ReadyState)) As Boolean
+        Private Function RunPhase(ByVal phase As String, ByVal run As Func(Of ReadyState)) As ReadyState.EnuReadyState
             Dim state As ReadyState
             Try
                 state = run()
             Catch ex As Exception
                 RaiseEvent ExceptionThrown(ex.ToString())
-                Return False
+                Return ReadyState.EnuReadyState.Ko
             End Try
             If state Is Nothing Then state = New ReadyState(ReadyState.EnuReadyState.Ko)
             RaiseEvent PhaseEnded(phase, state)
             If state.MessageBoxContent IsNot Nothing Then ShowMessage(state.MessageBoxContent)
-            Return state.ReadyState = ReadyState.EnuReadyState.Ok
+            Return state.ReadyState
         End Function
 
         Private Sub ShowMessage(ByVal content As MessageBoxContent)
@@ -313,8 +334,9 @@ Namespace Global.TelbeFen.Mediaplus.Client.Plugin.Base.V1.Component
             End If
         End Sub
 
+        ''' <summary>Releases the component; an exception of the component's Dispose is reported through ExceptionThrown.</summary>
         Public Sub Dispose() Implements IDisposable.Dispose
-            Dispose(True)
+            RunHook(Sub() Dispose(True))
             GC.SuppressFinalize(Me)
         End Sub
 

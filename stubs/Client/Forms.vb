@@ -40,6 +40,7 @@ Namespace Global.TelbeFen.Mediaplus.Client.Plugin.Base.V1.Forms
         Private pioMinimalDisplay As Integer
         Private pioCancelled As Boolean
         Private pioStepCount As Integer
+        Private pioStep As Integer
 
         Public Sub StartSplashScreen(ByVal state As WaitDialogShowState, ByVal title As String, ByVal text As String, ByVal waitToDisplay As Integer, ByVal minimalDisplay As Integer)
             CloseSplashScreen(WaitDialogShowState.AfterQuitExercice)
@@ -97,12 +98,20 @@ Namespace Global.TelbeFen.Mediaplus.Client.Plugin.Base.V1.Forms
             Return True
         End Function
 
+        ''' <summary>The number of steps the operation takes: each status text that follows shows its step.</summary>
         Public Sub SetStepCount(ByVal count As Integer)
-            pioStepCount = count
+            SyncLock pioLock
+                pioStepCount = count
+                pioStep = 0
+            End SyncLock
         End Sub
 
         Public Sub UpdateStatusText(ByVal text As String)
             SyncLock pioLock
+                If pioStepCount > 0 Then
+                    pioStep = Math.Min(pioStep + 1, pioStepCount)
+                    text = String.Format("{0} ({1}/{2})", text, pioStep, pioStepCount)
+                End If
                 If pioLabel IsNot Nothing AndAlso pioLabel.IsHandleCreated Then pioLabel.BeginInvoke(New MethodInvoker(Sub() pioLabel.Text = text))
             End SyncLock
         End Sub

@@ -6,8 +6,8 @@ Namespace Global.TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit
 
         ''' <summary>The states a phase can answer (the synonyms the parts use are listed in stubs/Client/README.md).</summary>
         Public Enum EnuReadyState
-            ''' <summary>The phase failed.</summary>
-            Ko = 0
+            ''' <summary>No state: what a part's TestComplete.CommonTasks answers when the application is gone.</summary>
+            None = 0
             ''' <summary>The phase succeeded: the client goes on.</summary>
             Ok = 1
             ''' <summary>The client shows the message and the learner starts the step again.</summary>
@@ -26,8 +26,8 @@ Namespace Global.TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit
             ShowMessageAndWaitForManualAction = 8
             ''' <summary>The client shows the message and goes to the next assigned unit.</summary>
             ShowDialogAndGoToNextAU = 9
-            ''' <summary>No state.</summary>
-            None = 10
+            ''' <summary>The phase failed.</summary>
+            Ko = 10
         End Enum
 
         Private ReadOnly pioState As EnuReadyState

@@ -45,26 +45,23 @@ Public Module Program
         Return 0
     End Function
 
-    ''' <summary>Starts the component, then reads the commands test, next, again, quit.</summary>
+    ''' <summary>Starts the component, then reads the commands test, next, again, quit, until the component ends.</summary>
     Private Function RunComponent(ByVal config As ComponentConfiguration) As Integer
         Using manager As ComponentManager = StartComponent(config, Console.Out)
-            Do
+            Do Until manager.Quitted
                 System.Windows.Forms.Application.DoEvents()
                 Console.WriteLine(If(manager.CurrentAU Is Nothing, "(no assigned unit)", "AU " & manager.CurrentAU.Id) & " - test, next, again or quit?")
                 Dim command As String = Console.ReadLine()
                 Select Case If(command, "quit").Trim().ToLowerInvariant()
-                    Case "test" : manager.TestCurrentAU()
+                    Case "test" : If Not manager.TestCurrentAU() Then Console.WriteLine("Not tested.")
                     Case "next" : manager.GoToNextAU()
                     Case "again" : manager.StartAgain()
                     Case "quit"
-                        If manager.Quit() Then
-                            Console.WriteLine("Quit.")
-                            Exit Do
-                        End If
-                        If command Is Nothing Then Exit Do
+                        If Not manager.Quit() AndAlso command Is Nothing Then Exit Do
                     Case Else : Console.WriteLine("Unknown command.")
                 End Select
             Loop
+            If manager.Quitted Then Console.WriteLine("Quit.")
         End Using
         Return 0
     End Function

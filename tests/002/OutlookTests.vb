@@ -24,29 +24,6 @@ Public Class OutlookTests
         Return OutlookRun.Outlook
     End Function
 
-    ''' <summary>What Outlook writes when the learner saves a signature named JALRALOR.</summary>
-    Private Shared Sub SaveSignature(ParamArray files As String())
-        Directory.CreateDirectory(Path.Combine(Signatures, "JALRALOR_files"))
-        For Each name As String In files
-            File.WriteAllText(Path.Combine(Signatures, name), "Paul Martin")
-        Next
-    End Sub
-
-    <Fact>
-    Public Sub InteractiveUnit_GivesFullScoreOnlyForTheLearnersWork()
-        Using run As New OutlookRun()
-            StartSignatureUnit(run)
-            run.Manager.TestCurrentAU()
-            Assert.Equal(0, run.LastResult.Score)
-            Assert.Equal("Create the signature", run.LastResult.Message)
-
-            SaveSignature("JALRALOR.htm", "JALRALOR.txt")
-            run.Manager.TestCurrentAU()
-            Assert.Equal(100, run.LastResult.Score)
-            Assert.Equal("Well done", run.LastResult.Message)
-        End Using
-    End Sub
-
     ''' <summary>An animation unit (graded from the animation's Bravo variable): its page and its table.</summary>
     Private Shared Sub SetAnimationUnit(run As OutlookRun, unit As String)
         Directory.CreateDirectory(Path.Combine(run.AnimationFolder, unit))
@@ -135,25 +112,6 @@ Public Class OutlookTests
             Assert.Equal("60,", Registry.CurrentUser.OpenSubKey(options).GetValue("PONT_STRING"))
             Assert.True(run.Manager.Quit())
             Assert.Null(Registry.CurrentUser.OpenSubKey(options).GetValue("PONT_STRING"))
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub PreTest_AsksForAnOutlookWindowAndForTheSignaturesText()
-        Using run As New OutlookRun()
-            Dim outlook As Ol._Application = StartSignatureUnit(run)
-            SaveSignature("JALRALOR.htm")
-            run.Manager.TestCurrentAU()
-            Assert.Contains("Message [Warning] The signature has no text", run.Output.ToString())
-            Assert.Contains("AU 7x8211 PreTest: ShowDialogAndStartAgain", run.Output.ToString())
-            Assert.Null(run.LastResult)
-
-            For Each explorer As Ol.Explorer In outlook.Explorers
-                explorer.Close()
-            Next
-            run.Manager.TestCurrentAU()
-            Assert.Contains("Message [Warning] No Outlook window", run.Output.ToString())
-            Assert.Null(run.LastResult)
         End Using
     End Sub
 

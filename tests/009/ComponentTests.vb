@@ -1,5 +1,6 @@
 ' Part 009's jobs, through its Manager as the example host starts it: an interactive AU graded,
 ' an Html AU graded, and the component's navigation.
+Imports System.Xml.Linq
 Imports Microsoft.Office.Interop.Word
 
 Public Class ComponentTests
@@ -33,6 +34,44 @@ Public Class ComponentTests
             Assert.Equal(100, run.LastResult.Score)
             Assert.Equal("Well done", run.LastResult.Message)
         End Using
+    End Sub
+
+    ''' <summary>AU3x6811 has no Test of its own (PreTest checks the work): two sections and six pages, from five.</summary>
+    <Fact>
+    Public Sub AUWithoutItsOwnTest_ScoresWhatItsPreTestAccepts()
+        For Each learnerWorks As Boolean In {False, True}
+            Using run As New WordRun()
+                Dim root As New XElement("Document")
+                For Each text As String In {"Irish poets", ChrW(12) & "MacNeice", ChrW(12) & "O'Brien", ChrW(12) & "Yeats", ChrW(12) & "Notes", "Info"}
+                    root.Add(New XElement("Paragraph", New XElement("Font"), New XElement("Text", text)))
+                Next
+                Dim names As String() = {"s01", "s02", "MacNeice", "OBrien", "Yeats", "Info"}
+                For i As Integer = 0 To names.Length - 1
+                    root.Add(New XElement("Bookmark", New XAttribute("Name", names(i)), New XAttribute("Start", i * 5), New XAttribute("End", i * 5 + 3)))
+                Next
+                root.Add(New XElement("Section"), New XElement("Section"))
+                Using writer = Xml.XmlWriter.Create(Path.Combine(run.SourceFolder, "Poets.docx"), New Xml.XmlWriterSettings With {.CheckCharacters = False})
+                    root.Save(writer)
+                End Using
+                run.SetAUStrings("AU3x6811", "File_SourceName_1", "Poets.docx", "File_DestinationName_1", "Poets.docx", "HtmlWellDone", "Well done",
+                                 "General_Message_D", "Two sections and six pages", "General_Message_AN", "Print layout", "General_Message_AM", "Word is hidden")
+                Dim manager = run.Start(WordRun.Component, {"3x6811"}, "UseWait", "False")
+                If learnerWorks Then
+                    Dim document As Document = run.Word.ActiveDocument
+                    Dim at As Integer = document.Paragraphs(6).Range.Start
+                    document.Range(at, at).Text = ChrW(12)
+                End If
+                Assert.Equal(learnerWorks, manager.TestCurrentAU())
+                If learnerWorks Then
+                    Assert.Equal(100, run.LastResult.Score)
+                    Assert.Equal("Well done", run.LastResult.Message)
+                Else
+                    Assert.Contains("AU 3x6811 PreTest: ShowDialogAndStartAgain", run.Output.ToString())
+                    Assert.Contains("Message [Warning] Two sections and six pages", run.Output.ToString())
+                    Assert.Null(run.LastResult)
+                End If
+            End Using
+        Next
     End Sub
 
     <Fact>

@@ -32,6 +32,10 @@ Public Class RuleTests
             Assert.Contains("AU 3x6705 PreInit: ShowDialogAndImmediateExit", run.Output.ToString())
             Assert.Contains("Message [Warning] Word was never started", run.Output.ToString())
             Assert.Empty(Application.Running)
+            ' The state ends the component at once: no TestComplete, nothing left to test.
+            Assert.True(run.Manager.Quitted)
+            Assert.DoesNotContain("TestComplete", run.Output.ToString())
+            Assert.False(run.Manager.TestCurrentAU())
         End Using
     End Sub
 

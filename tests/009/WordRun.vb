@@ -22,7 +22,7 @@ Public Class WordRun
         End Using
         SetStrings("Component", "ApplicationProcessName", "WINWORD", "JalralorExercise_Folder", "JALRALOR Exercise",
                    "Custom_Office_Templates", "Custom Office Templates", "Templates_Folder", "JALRALOR", "HtmlWellDone", "Well done",
-                   "General_Message_AL", "Close the dialog box first", "MessageBox_Title_Warning", "Warning")
+                   "General_Message_AL", "Close the dialog box first", "MessageBox_Title_Warning", "Warning", "var_bookmarkInfo_Name", "Info")
     End Sub
 
     ''' <summary>An AU's table: the keys and messages every Word AU reads, and its own.</summary>

@@ -780,7 +780,7 @@ Friend Class AU4x6104
                 ' Only a Failed state triggers closing the files in the folders before
                 ' returning. If that close is itself not Ready, its state is returned instead
                 ' of the original one. Other non-Ready states return with files left open.
-                If outputVariable.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If outputVariable.ReadyState = ReadyState.EnuReadyState.None Then
                     'En cas d'échec, ferme tous les fichiers dans JALRALOR_Fichiers
                     Dim closeResult As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(resources), Paths.TemplateFolder(resources), resources)
                     If closeResult.ReadyState <> ReadyState.EnuReadyState.Ok Then

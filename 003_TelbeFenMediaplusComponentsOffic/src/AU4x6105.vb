@@ -414,7 +414,7 @@ Friend Class AU4x6105
             If (objReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 ' Only on Cancel are the files in the Jalralor folders closed before
                 ' returning. Any other non-Ok state returns with the files left as they are.
-                If objReturn.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If objReturn.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim objPreTestMediaReturn As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If (objPreTestMediaReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                         'END TRACE

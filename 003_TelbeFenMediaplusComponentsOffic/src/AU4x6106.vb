@@ -501,7 +501,7 @@ Friend Class AU4x6106
                 ' Only a NotReady result leads to closing the lesson files. If that closing
                 ' fails, its result replaces the original one; any other state is returned as
                 ' is.
-                If oTestResult.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If oTestResult.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim oTestResult2 As AssignedUnit.ReadyState
                     oTestResult2 = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If oTestResult2.ReadyState <> ReadyState.EnuReadyState.Ok Then

@@ -435,7 +435,7 @@ Friend Class AU4x6107
 
                 ' Only a warning triggers closing the files in the working and template folders
                 ' before returning. Any other non-ready state is returned with no cleanup.
-                If enuReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If enuReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
 
                     Dim enuReadyStateClosingAllFiles = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
                     If enuReadyStateClosingAllFiles.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then

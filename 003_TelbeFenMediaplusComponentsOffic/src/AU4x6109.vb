@@ -390,7 +390,7 @@ Friend Class AU4x6109
             udtReadyState = My.Component.TestComplete.CommonTasks(Resources)
             If (udtReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 'Dans le cas des annonces d'erreurs bloquantes 
-                If (udtReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko) Then
+                If (udtReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None) Then
                     ' On a Quit state, the files in the destination and template folders are
                     ' closed before the Quit state is returned. If that closing fails, its own
                     ' state is returned instead.

@@ -478,7 +478,7 @@ Friend Class AU4x6110
                 ' Only a Ko result closes the files in the working folders before returning.
                 ' Other non-Ok states return without closing anything. If that close itself
                 ' fails, its state is returned in place of the Ko.
-                If pbReady.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If pbReady.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     'Close all files in Jalralor working directory
                     pbCloseReady = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If pbCloseReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then

@@ -391,7 +391,7 @@ Class AU4x6111
             If ReadyStateCtrl.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' Only a technical error also closes files in the folders before returning;
                 ' other non-Ok states return with the files left open.
-                If ReadyStateCtrl.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If ReadyStateCtrl.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim closeStateCtrl As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Me.Resources), Paths.TemplateFolder(Me.Resources), Resources)
                     If closeStateCtrl.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")

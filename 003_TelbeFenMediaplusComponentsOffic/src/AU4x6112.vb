@@ -454,7 +454,7 @@ Friend Class AU4x6112
             If udtReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only notReady triggers closing the training-folder files before returning.
                 ' Any other non-OK state is returned straight away.
-                If udtReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If udtReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     'Close all documents in the training folders
                     Dim closeState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then

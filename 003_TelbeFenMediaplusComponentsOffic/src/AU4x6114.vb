@@ -522,7 +522,7 @@ Friend Class AU4x6114
             If Not udtState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only a Ko state closes the files in the unit's folders before returning. Any
                 ' other non-Ok state returns with the files left open.
-                If udtState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If udtState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
 
                     Dim udtStateClose As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
 

@@ -583,7 +583,7 @@ Friend Class AU4x6116
                 ' Only a Ko state closes the files in the temporary and template folders first. If
                 ' that closing fails, its state is returned instead of the Ko. Any other non-Ok
                 ' state is returned without closing anything.
-                If state.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If state.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim result As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Resources), Me.Paths.TemplateFolder(Resources), Me.Resources)
                     If Not result.ReadyState = ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")

@@ -462,7 +462,7 @@ Friend Class AU4x6118
                 ' Only a Ko state closes the files in the application folders before
                 ' returning. Any other non-Ok state returns with files left open, and in every
                 ' early return the user parameters are not restored.
-                If state.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If state.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Resources), Me.Paths.TemplateFolder(Resources), Me.Resources)
                     If state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

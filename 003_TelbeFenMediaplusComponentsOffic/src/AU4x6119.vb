@@ -446,7 +446,7 @@ Friend Class AU4x6119
             mrsReadyState = My.Component.TestComplete.CommonTasks(Me.Resources)
 
             If mrsReadyState.ReadyState <> Base.ReadyState.EnuReadyState.Ok Then
-                If mrsReadyState.ReadyState = Base.ReadyState.EnuReadyState.Ko Then
+                If mrsReadyState.ReadyState = Base.ReadyState.EnuReadyState.None Then
                     ' Returns the close state instead of Normal when closing fails.
                     Dim mrsCloseState As Base.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If mrsCloseState.ReadyState <> Base.ReadyState.EnuReadyState.Ok Then

@@ -532,7 +532,7 @@ Friend Class AU4x6120 : Inherits AssignedUnitModel
             If Not readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' Ferme le mode d'emploi s'il a été ouvert
-                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim returnCode As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If Not returnCode.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
 

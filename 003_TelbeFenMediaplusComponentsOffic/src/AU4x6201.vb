@@ -563,7 +563,7 @@ Friend Class AU4x6201
 
                 ' PrxNok is the only failing state that still closes all files in the working
                 ' folders before returning.
-                If ReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If ReadyState.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim closeState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
 
                     If Not closeState.ReadyState = ReadyState.EnuReadyState.Ok Then

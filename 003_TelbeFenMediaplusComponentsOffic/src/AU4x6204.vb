@@ -689,7 +689,7 @@ Friend Class AU4x6204
 
         ' On KO_Retry, the files in the folders are closed before the retry result is returned. If
         ' that closing fails, its own result is returned instead.
-        If (testCompleteResult.ReadyState = ReadyState.EnuReadyState.Ko) Then
+        If (testCompleteResult.ReadyState = ReadyState.EnuReadyState.None) Then
 
           Dim autoTestCompleteResult As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
 

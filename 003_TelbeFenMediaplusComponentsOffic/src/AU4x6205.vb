@@ -537,7 +537,7 @@ Friend Class AU4x6205
                 ' On an Error state, all files in the working and template folders are closed.
                 ' If that also fails, its state is returned instead of the original one.
                 ' RestoreUserParameters never runs on this path.
-                If poReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If poReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim poCloseReadyState As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Resources), Resources)
                     If poCloseReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")

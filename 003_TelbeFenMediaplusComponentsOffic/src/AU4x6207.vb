@@ -418,7 +418,7 @@ Friend Class AU4x6207
             If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Undefined still closes every file under the exercise folders, and then the
                 ' original state is returned unless that closing itself fails.
-                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")

@@ -513,7 +513,7 @@ Friend Class AU4x6208
             ' is returned instead of the original one.
             If (readyStateResult.ReadyState <> MPA.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 
-                If (readyStateResult.ReadyState = MPA.Base.AssignedUnit.ReadyState.EnuReadyState.Ko) Then
+                If (readyStateResult.ReadyState = MPA.Base.AssignedUnit.ReadyState.EnuReadyState.None) Then
 
                     ' ------------
                     ' Close des fichiers contenu dans le répertoire OUT et TPL d'Jalralor

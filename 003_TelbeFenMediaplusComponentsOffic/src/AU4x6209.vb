@@ -581,7 +581,7 @@ Friend Class AU4x6209 : Inherits AssignedUnitModel
 
                 ' On partial success the working folders are still closed, but the partial
                 ' state is returned unless that closing fails.
-                If readyState.ReadyState = readyState.EnuReadyState.Ko Then
+                If readyState.ReadyState = readyState.EnuReadyState.None Then
 
                     Dim readyStatefileClosing As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If Not (readyStatefileClosing.ReadyState = ReadyState.EnuReadyState.Ok) Then

@@ -511,7 +511,7 @@ Friend Class AU4x6210
             'If the Model Corresponds to the client 
             If enuReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 'Model corresponds to client 
-                If enuReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If enuReadyState.ReadyState = ReadyState.EnuReadyState.None Then
                     ' Close all file on Jalralor Export or jalralor template folder !
                     Dim closeReadyState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If closeReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then

@@ -486,7 +486,7 @@ Friend Class AU4x6212
                 ' Only on Cancel are the files in the working and template folders closed
                 ' before returning. Any other state that is not Ok is returned with the files
                 ' left open.
-                If objReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If objReadyState.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim objCloseReadyState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
                     If objCloseReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         FinTrace(Me.GetType.ToString, "TestComplete")

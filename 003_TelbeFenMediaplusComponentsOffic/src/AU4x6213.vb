@@ -444,7 +444,7 @@ Friend Class AU4x6213
             If tmp.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 'Close all the files except the excluded ones which where inside these folders
-                If tmp.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If tmp.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim ListFolder = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If ListFolder.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

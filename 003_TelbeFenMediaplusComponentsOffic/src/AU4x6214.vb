@@ -363,7 +363,7 @@ Friend Class AU4x6214
                 'La fermeture standard du fichier a echouée. 
 
                 'Uniquement si la tentative de fermeture est certaine de fonctionner dans le composant
-                If rsReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If rsReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     '=========================================================================================
                     '==================== Vérification lors de l'échec du premier systeme ====================
                     '=========================================================================================

@@ -283,7 +283,7 @@ Friend Class AU4x6215
             If (readyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 ' Only a Failed state closes the files in the Jalralor folders before
                 ' returning. Any other non-Ready state is returned unchanged.
-                If (readyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko) Then
+                If (readyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.None) Then
                     Dim test As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Resources), Me.Resources)
                     If (test.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

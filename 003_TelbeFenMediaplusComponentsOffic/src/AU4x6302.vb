@@ -411,7 +411,7 @@ Friend Class AU4x6302
             If Not returnValue.ReadyState = ReadyState.EnuReadyState.Ok Then
 
                 '--> Permet de fermer tous les fichiers dans JALRALOR sauf bdd et entrainements l'application ferme est fermé <--'
-                If returnValue.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If returnValue.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim myReturnValue As ReadyState
                     myReturnValue = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If Not myReturnValue.ReadyState = ReadyState.EnuReadyState.Ok Then

@@ -341,7 +341,7 @@ Friend Class AU4x6303
             ' clears the working and template folders before returning.
             If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Si il y a une erreur on ferme le fichier dans INETPUB et TEMPLATE
-                If result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     'Suppresion des fichiers dans le dossier inetpub et template
                     Dim readyState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then

@@ -401,7 +401,7 @@ Friend Class AU4x6304
             If lclsReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' Only a Reset state closes the files in both folders first; any other non-Ok
                 ' state is returned unchanged.
-                If lclsReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If lclsReadyState.ReadyState = ReadyState.EnuReadyState.None Then
                     lclsReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If lclsReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         FinTrace(Me.GetType().ToString(), "TestComplete")

@@ -1047,7 +1047,7 @@ Friend Class AU4x6305
                 ' KO_END still closes every file in the working and template folders before
                 ' the non-OK state is returned. Other non-OK states return without closing
                 ' anything.
-                If (resReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko) Then
+                If (resReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None) Then
                     '-------------------------------------------------
                     'Fermeture de tous les fichiers
                     '-------------------------------------------------

@@ -620,7 +620,7 @@ Friend Class AU4x6306
             If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On Cancel, the files in the working folders are closed before Cancel is
                 ' returned. If that close fails, its state is returned instead.
-                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
 
                     'Fermer les fichiers ouverts dans les dossiers de travail
                     Dim closeFilesState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(CType(Resources, V1.ResourceManager)), Paths.TemplateFolder(Resources), CType(Resources, V1.ResourceManager))

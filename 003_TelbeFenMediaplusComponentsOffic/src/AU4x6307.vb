@@ -413,7 +413,7 @@ Friend Class AU4x6307
 
                 ' Files are closed only when CommonTasks reports enuFailed. Any other non-OK
                 ' state returns without closing.
-                If ReadyReturn.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If ReadyReturn.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim CloseReturn As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
                     If (CloseReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -637,7 +637,7 @@ Friend Class AU4x6308
             If objState.ReadyState <> ReadyState.EnuReadyState.Ok Then
 
                 'Sur une autre erreur qu'une erreur sur la validation du test
-                If objState.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If objState.ReadyState = ReadyState.EnuReadyState.None Then
                     ' Only a KO state leads to closing all files here. Other non-OK states
                     ' return without closing anything, and a failed close replaces the
                     ' original state.

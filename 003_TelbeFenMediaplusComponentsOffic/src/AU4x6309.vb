@@ -441,7 +441,7 @@ Friend Class AU4x6309
             If currentReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' Only a Ko state closes the working files before returning. Other non-Ok
                 ' states return with the files left open.
-                If currentReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If currentReadyState.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim closeReadyState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If closeReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")

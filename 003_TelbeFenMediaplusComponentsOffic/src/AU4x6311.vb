@@ -456,7 +456,7 @@ Friend Class AU4x6311
                 ' On ConfirmTestComplete the files in the output and template folders are
                 ' still closed. The original non-Ok state is returned afterwards, unless the
                 ' closing fails, in which case the closing state is returned.
-                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim closeState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Me.Resources), Paths.TemplateFolder(Resources), Me.Resources)
                     If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

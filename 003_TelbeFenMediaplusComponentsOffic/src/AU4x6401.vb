@@ -558,7 +558,7 @@ Friend Class AU4x6401
             'Si erreur bloquante , il est inutile de continuer
             If readyReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Vérification si le comportement est non bloquant
-                If readyReturn.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If readyReturn.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     'Nettoyage des fichiers du répertoire destinations
                     readyReturn = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If readyReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then

@@ -537,7 +537,7 @@ Friend Class AU4x6403
 
                 ' On Ignorable, files in the working and template folders are closed before
                 ' returning. Any other non-Ok state returns without closing anything.
-                If resultPreTestComplete.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If resultPreTestComplete.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim resultPreTestCompleteCloseAllFiles As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If resultPreTestCompleteCloseAllFiles.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

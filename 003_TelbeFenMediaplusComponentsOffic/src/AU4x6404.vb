@@ -557,7 +557,7 @@ Friend Class AU4x6404
             TestComplete = My.Component.TestComplete.CommonTasks(Resources)
             If TestComplete.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
-                If TestComplete.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If TestComplete.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
 
                     Dim result As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Resources), Me.Paths.TemplateFolder(Resources), Resources)
                     If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then

@@ -489,7 +489,7 @@ Friend Class AU4x6405
                 ' Only an Error state closes the files in the session folders. Other non-Ok states
                 ' return with those files left open. If the close itself fails, its state replaces
                 ' the original one.
-                If MyReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If MyReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim CloseReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If Not CloseReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

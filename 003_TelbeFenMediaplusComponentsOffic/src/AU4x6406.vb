@@ -407,7 +407,7 @@ Friend Class AU4x6406
             If ReadyState.ReadyState <> EnuReadyState.Ok Then
                 ' On Retry the template files are closed before the state is returned. If closing
                 ' fails, its state is returned instead of Retry.
-                If ReadyState.ReadyState = EnuReadyState.Ko Then
+                If ReadyState.ReadyState = EnuReadyState.None Then
                     ' Ferme les fichiers template s'ils sont ouverts
                     Dim CloseReadyState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(resources), Paths.TemplateFolder(resources), resources)
                     If CloseReadyState.ReadyState <> EnuReadyState.Ok Then

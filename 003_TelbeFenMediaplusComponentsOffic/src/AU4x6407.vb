@@ -437,7 +437,7 @@ Friend Class AU4x6407
             If odrResultat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On NotReady, open files are closed first. If that close fails, its state is
                 ' returned instead of the original one.
-                If odrResultat.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If odrResultat.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim odrResultat2 As Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Resources), Me.Paths.TemplateFolder(Resources), Resources)
                     If odrResultat2.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")

@@ -431,7 +431,7 @@ Friend Class AU4x6409
             currentReadyState = My.Component.TestComplete.CommonTasks(Resources)
             If Not currentReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Si le test est KO, on ferme les classeurs contenus dans les dossiers utiles
-                If currentReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If currentReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim close As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If Not close.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

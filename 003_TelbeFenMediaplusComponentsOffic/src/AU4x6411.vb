@@ -552,7 +552,7 @@ Friend Class AU4x6411 : Inherits AssignedUnitModel
       ' Exécuter les tâches communes 
       Dim state As ReadyState = My.Component.TestComplete.CommonTasks(Me.Resources)
       If Not state.ReadyState = ReadyState.EnuReadyState.Ok Then
-        If state.ReadyState = ReadyState.EnuReadyState.Ko Then
+        If state.ReadyState = ReadyState.EnuReadyState.None Then
           ' When the common tasks report Failed, the working files are closed before returning,
           ' so nothing stays open from the failed attempt.
           state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)

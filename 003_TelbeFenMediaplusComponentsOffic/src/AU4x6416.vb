@@ -448,7 +448,7 @@ Friend Class AU4x6416
                 ' template folders. If that close fails, its result is returned in place of
                 ' the original one. Any other non-Ok result is returned without closing
                 ' anything.
-                If (result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko) Then
+                If (result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None) Then
                     Dim result2 As AssignedUnit.ReadyState
 
                     result2 = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)

@@ -413,7 +413,7 @@ Friend Class AU4x6417
 
           ' Only NOK triggers closing every file in the folders. Any other non-OK state is
           ' returned without closing anything.
-          If ReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+          If ReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
 
             ' Dès qu'une UA de 3 ou 4XXXX échoue, on ferme tous les fichiers par sécurité
             Dim CloseReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)

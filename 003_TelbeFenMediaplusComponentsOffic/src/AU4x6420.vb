@@ -394,7 +394,7 @@ Friend Class AU4x6420
             If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' Only StartAgain closes the files in the folders before returning. Any other
                 ' non-Ok state is returned with the files left open.
-                If objReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If objReadyState.ReadyState = ReadyState.EnuReadyState.None Then
 
                     Dim objCloseReadyState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     ' If closing fails, that state is returned in place of the StartAgain

@@ -439,7 +439,7 @@ Class AU4x6422
             If (currentState.ReadyState <> ReadyState.EnuReadyState.Ok) Then
 
                 ' En cas de retour 'NoReady' on doit tout de même effacer les fichiers
-                If (currentState.ReadyState = ReadyState.EnuReadyState.Ko) Then
+                If (currentState.ReadyState = ReadyState.EnuReadyState.None) Then
                     Dim foldersTestComplete As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If (foldersTestComplete.ReadyState <> ReadyState.EnuReadyState.Ok) Then TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete") : Return foldersTestComplete
                 End If

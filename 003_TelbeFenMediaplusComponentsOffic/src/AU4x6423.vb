@@ -365,7 +365,7 @@ Friend Class AU4x6423
             If Not oReady.ReadyState = ReadyState.EnuReadyState.Ok Then
                 ' Any state other than Ok ends TestComplete here. Only CommonTraitment triggers
                 ' closing the folder files first.
-                If oReady.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If oReady.ReadyState = ReadyState.EnuReadyState.None Then
                     ' In the CommonTraitment case, the files in the work and template folders are
                     ' closed, and then that state is returned without the picture cleanup or the
                     ' restoring of user parameters.

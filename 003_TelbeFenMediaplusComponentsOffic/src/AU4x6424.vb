@@ -414,7 +414,7 @@ Friend Class AU4x6424
                 End If
 
             Else
-                If PSReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If PSReadyState.ReadyState = ReadyState.EnuReadyState.None Then
                     'Fermeture des fichiers dans les dossiers Jalralor de la station
                     Dim PSCloseState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Resources), Me.Paths.TemplateFolder(Resources), Resources)
                     ' If cleanup fails, its state is returned instead of the Aborted state.

@@ -408,7 +408,7 @@ Friend Class AU4x6425
                ' instead of ERR_NOK. Any other non-success state is returned without closing
                ' anything.
                If Not readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                   If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                   If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                        ' Check for correct closing of Open  files, and eventually displays a dialog box
                        Dim closeState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                        If Not closeState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then

@@ -676,7 +676,7 @@ Friend Class AU4x6426
             'test de l'editmode
             If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Teste de l'état de disponibilité
-                If (readyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko) Then
+                If (readyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None) Then
                     'Fermeture de touts les fichiers dans le répertoire SOURCE,TEMPLATE,GABARIT et EXEMPLE
                     Dim ReadyState2 As Client.Plugin.Base.AssignedUnit.ReadyState = V2013.Excel.AssignedUnits.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     ' readyState2 and ReadyState2 are the same local, since Visual Basic names

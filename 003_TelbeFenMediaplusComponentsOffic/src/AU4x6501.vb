@@ -387,7 +387,7 @@ Friend Class AU4x6501
                 ' On Cancel, files in the Jalralor and Template folders are still closed before
                 ' Cancel is returned. If that closing fails, its own state is returned instead.
                 ' Other non-Ok states return without closing anything.
-                If enuReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If enuReadyState.ReadyState = ReadyState.EnuReadyState.None Then
                     'Recherche des classeurs ouverts dans les dossiers Template et fichiers Jalralor
                     Dim enuCloseReadyState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If enuCloseReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then

@@ -522,7 +522,7 @@ Friend Class AU4x6502
 
                 ' A Closed state still triggers closing the files in the working and template
                 ' folders before the state is returned.
-                If objRsReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If objRsReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
 
                     objRsReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources),
                                                                                           Me.Paths.TemplateFolder(Me.Resources),

@@ -552,7 +552,7 @@ Friend Class AU4x6503
         Try
             Dim rState As ReadyState = My.Component.TestComplete.CommonTasks(Me.Resources)
             If rState.ReadyState <> ReadyState.EnuReadyState.Ok Then
-                If rState.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If rState.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim rStateClose As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If rStateClose.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -445,7 +445,7 @@ Class AU4x6601
             If rsState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' In this path, files are closed but user parameters are not restored. A failed
                 ' close returns its own state; otherwise the original state is returned.
-                If rsState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If rsState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim rsCloseState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     ' Si une erreur survient ou de nouveaux fichiers sont créés dans Mes documents
                     If rsCloseState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then

@@ -600,7 +600,7 @@ Friend Class AU4x6604
             If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On a Close state, every workbook in the unit folders is closed before the Close
                 ' state is passed back. If that closing fails, its own state is returned instead.
-                If objReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If objReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim cfieReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If cfieReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

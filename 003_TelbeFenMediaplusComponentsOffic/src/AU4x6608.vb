@@ -356,7 +356,7 @@ Friend Class AU4x6608
         ' A Compliant result still closes every workbook in the working and template folders
         ' before it is returned. A failure while closing replaces it. User parameters are not
         ' restored on this path.
-        If (result.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko) Then
+        If (result.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None) Then
           Dim resultCloseAllFilesInJalralorFolders As ReadyState
           'Effectue la fermeture de tous les classeurs des dossiers de travail
           resultCloseAllFilesInJalralorFolders = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)

@@ -466,7 +466,7 @@ Friend Class AU4x6609
             ' close fails, its state is returned in place of the warning. Any non-Ok state
             ' returns without restoring user parameters.
             If objReadyStateToReturn.ReadyState <> enuReadyState.Ok Then
-                If objReadyStateToReturn.ReadyState = enuReadyState.Ko Then
+                If objReadyStateToReturn.ReadyState = enuReadyState.None Then
                     Dim result As AssignedUnit.ReadyState = TestCompleteLib.CloseAllFilesInJalralorFolders(Paths(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If result.ReadyState <> enuReadyState.Ok Then
                         TraceHelp.FinTrace(MyBase.GetType.ToString, "TestComplete")

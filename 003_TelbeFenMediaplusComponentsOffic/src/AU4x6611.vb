@@ -536,7 +536,7 @@ Friend Class AU4x6611
             ' When the common tasks report KO, files in the working folders are closed first.
             ' If that close fails, its own state is returned; otherwise KO is returned by the
             ' check that follows.
-            If iReadyState.ReadyState = AssignedUnit.ReadyState.enuReadyState.Ko Then
+            If iReadyState.ReadyState = AssignedUnit.ReadyState.enuReadyState.None Then
                 Dim iCloseReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                 If iCloseReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                     TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -493,7 +493,7 @@ Friend Class AU4x6612
             If currentState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' Only on Error are the working and template folders closed before returning.
                 ' If that close fails, its state is returned instead of the original one.
-                If currentState.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If currentState.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim closeState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.Workingfolder(Resources), Paths.TemplateFolder(Resources), Resources)
                     If closeState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

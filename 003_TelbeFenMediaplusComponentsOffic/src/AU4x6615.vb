@@ -642,7 +642,7 @@ Friend Class AU4x6615
             If commonTestCompleteReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Files in the working and template folders are closed only when the common
                 ' state is Failed. Other non-Ready states return without closing anything.
-                If commonTestCompleteReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If commonTestCompleteReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     'Close all opened window in jalralor folders
                     Dim closeAllFileReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If closeAllFileReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then

@@ -575,7 +575,7 @@ Friend Class AU4x6617
             readyState = My.Component.TestComplete.CommonTasks(Resources)
             If Not (readyState.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 ' Ferme tous les fichiers dans le répertoire Jalralor
-                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim readyStateClosing As AssignedUnit.ReadyState
 
                     readyStateClosing = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)

@@ -503,7 +503,7 @@ Friend Class AU4x6701
             ' before returning, while other non-Ok results return without closing anything. On
             ' either early path, user settings are not restored.
             If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                If result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     'Fermeture de tous les fichiers ouverts
                     Dim result_ As AssignedUnit.ReadyState
                     ' If closing fails, its result is returned in place of the KO.

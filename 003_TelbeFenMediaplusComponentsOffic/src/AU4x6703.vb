@@ -520,7 +520,7 @@ Public Overrides Function TestComplete() As AssignedUnit.ReadyState
         If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
             ' Only an Error state from CommonTasks closes the folder files before
             ' returning; any other non-Ready state returns with the files left open.
-            If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+            If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                 Dim cafe As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(
                     Paths(Me.Resources),
                     Paths.TemplateFolder(Resources),

@@ -462,7 +462,7 @@ Friend Class AU4x6704
             If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' Only Failed triggers the close; other non-success states are returned as
                 ' they are.
-                If result.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If result.ReadyState = ReadyState.EnuReadyState.None Then
                     result = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

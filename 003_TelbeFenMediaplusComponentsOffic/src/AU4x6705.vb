@@ -459,7 +459,7 @@ Class AU4x6705
             If testCompleteAUReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On Ko, files in the folders are closed before returning Ko. If that close
                 ' fails, its own state is returned instead of the Ko.
-                If testCompleteAUReturn.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If testCompleteAUReturn.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim l_assignedUnitTestCompleteKo As Client.Plugin.Base.AssignedUnit.ReadyState
                     l_assignedUnitTestCompleteKo = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If l_assignedUnitTestCompleteKo.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then

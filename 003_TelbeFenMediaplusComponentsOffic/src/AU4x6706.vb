@@ -450,7 +450,7 @@ Friend Class AU4x6706
                 ' Only a False state triggers closing the files in the unit folders before
                 ' returning. Any other state that is not True is returned as it is. If that
                 ' cleanup fails, its state is returned instead of the one from CommonTasks.
-                If (objReadyState.ReadyState = ReadyState.EnuReadyState.Ko) Then
+                If (objReadyState.ReadyState = ReadyState.EnuReadyState.None) Then
                     Dim objReadyState2 As ReadyState
                     objReadyState2 = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If (objReadyState2.ReadyState <> ReadyState.EnuReadyState.Ok) Then

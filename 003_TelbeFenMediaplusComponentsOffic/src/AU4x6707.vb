@@ -511,7 +511,7 @@ Friend Class AU4x6707
             ' Only a Ko state closes the files in the working and template folders before
             ' returning. Other non-Ok states return without closing anything.
             If (or_State.ReadyState <> IF_AU.ReadyState.EnuReadyState.Ok) Then
-                If (or_State.ReadyState = IF_AU.ReadyState.EnuReadyState.Ko) Then
+                If (or_State.ReadyState = IF_AU.ReadyState.EnuReadyState.None) Then
                     Dim or_CloseState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If (or_CloseState.ReadyState <> IF_AU.ReadyState.EnuReadyState.Ok) Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

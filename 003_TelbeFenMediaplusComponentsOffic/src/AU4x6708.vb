@@ -459,7 +459,7 @@ Friend Class AU4x6708
             Select Case ReadyState.ReadyState
                 Case AssignedUnit.ReadyState.EnuReadyState.Ok
 
-                Case AssignedUnit.ReadyState.EnuReadyState.Ko
+                Case AssignedUnit.ReadyState.EnuReadyState.None
                     Dim closeState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

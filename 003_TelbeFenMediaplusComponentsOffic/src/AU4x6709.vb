@@ -526,7 +526,7 @@ Friend Class AU4x6709
                 ' Only a KoByExec result closes the files in the working and template folders
                 ' before returning. Other failures leave them open. If closing fails, the
                 ' close result is returned in place of the original one.
-                If lobjReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If lobjReadyState.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim lobjCloseReadyState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If lobjCloseReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")

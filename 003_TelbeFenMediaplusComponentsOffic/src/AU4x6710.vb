@@ -466,7 +466,7 @@ Friend Class AU4x6710
             If ReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On an Error state the files in the working folders are still closed before
                 ' the state is returned. Other non-Ok states return without closing anything.
-                If ReadyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If ReadyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If ReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

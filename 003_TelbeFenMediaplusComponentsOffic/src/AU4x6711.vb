@@ -464,7 +464,7 @@ Friend Class AU4x6711
 				' Only a NOK state closes the files in the working folders before returning. A
 				' failure of that close takes priority over the NOK state, and other non-OK
 				' states return with the files left open.
-				If totorValOK.ReadyState = ReadyState.EnuReadyState.Ko Then
+				If totorValOK.ReadyState = ReadyState.EnuReadyState.None Then
 					closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
 					If closeState.ReadyState <> ReadyState.EnuReadyState.Ok Then
 						TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")

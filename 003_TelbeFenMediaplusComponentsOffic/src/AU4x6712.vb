@@ -488,7 +488,7 @@ Friend Class AU4x6712
             If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On Cancel, the files in the working and template folders are closed before
                 ' returning. A non-Ready close result is returned in place of the Cancel.
-                If result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim resultEvent As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources),
                                                                                    Paths.TemplateFolder(Resources), Resources)
                     If resultEvent.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then

@@ -526,7 +526,7 @@ Friend Class AU4x6713
                 ' Only a withErrors state triggers the extra cleanup of the working and
                 ' template folders. A failing cleanup result replaces the original state. Any
                 ' other non-true state is returned unchanged.
-                If pioReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ko Then
+                If pioReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.None Then
                     Dim pioResultOtherFiles As Client.Plugin.Base.AssignedUnit.ReadyState = _
                         My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), _
                                                 Me.Paths.TemplateFolder(Me.Resources), Me.Resources)

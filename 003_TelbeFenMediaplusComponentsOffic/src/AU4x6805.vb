@@ -486,7 +486,7 @@ Friend Class AU4x6805
 
             If (readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 'Fermeture de tous les documents ouvert 
-                If (readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko) Then
+                If (readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None) Then
                     ' When arguments are missing, files in the working and template folders are
                     ' still closed before returning. If that close fails, its state is returned in
                     ' place of the original one.

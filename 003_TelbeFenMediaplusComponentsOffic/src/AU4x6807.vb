@@ -554,7 +554,7 @@ Friend Class AU4x6807
                 ' When the common tasks report Busy, the files in the temp and template
                 ' folders are closed anyway. A failure there is returned, and otherwise the
                 ' original Busy state is returned.
-                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim closeAllResult As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If closeAllResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         'Trace

@@ -382,7 +382,7 @@ Friend Class AU4x6809
                 ' On a Warning, files in the Jalralor folders are closed before the warning is
                 ' returned. If that closing itself fails, its state is returned instead. Any
                 ' other non-Ok state is returned at once.
-                If rs.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If rs.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim rs1 As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If rs1.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")

@@ -508,7 +508,7 @@ Friend Class AU4x6811
             If Not readyStateObj.ReadyState = ReadyState.EnuReadyState.Ok Then
                 ' Only a False state leads to closing the files in the working and template
                 ' folders before returning. Any other non-True state is returned as it is.
-                If readyStateObj.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If readyStateObj.ReadyState = ReadyState.EnuReadyState.None Then
                     ' Fermage de tous les fichiers contenu dans tous les dossiers de sauvegarde de la solution
                     Dim closeReadyStateObj As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If Not closeReadyStateObj.ReadyState = ReadyState.EnuReadyState.Ok Then

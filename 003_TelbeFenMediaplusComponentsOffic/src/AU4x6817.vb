@@ -358,7 +358,7 @@ Friend Class AU4x6817
             If (result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 ' On a Critical result every file is closed first. If that close fails, its
                 ' result is returned in place of the Critical one.
-                If (result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko) Then
+                If (result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None) Then
                     Dim tmpret As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If (tmpret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                         Call TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")

@@ -536,7 +536,7 @@ Friend Class AU4x6819
 
                 ' A Synchronize state still triggers cleanup of the working and template
                 ' folders before it is returned. A failed cleanup state takes precedence.
-                If preCheckState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If preCheckState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
 
                     Dim preCheckState2 As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If preCheckState2.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then

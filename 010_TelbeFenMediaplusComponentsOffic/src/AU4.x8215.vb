@@ -380,7 +380,7 @@ Friend Class AU4x8215
                 ' A ComponentKillError still tries to close everything in the working and template
                 ' folders. If that cleanup fails too, its state is returned in place of the kill
                 ' error.
-                If oReturn.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If oReturn.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim oCloseAllFiles As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Resources), Me.Paths.TemplateFolder(Resources), Resources)
                     If oCloseAllFiles.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -600,7 +600,7 @@ WellDone:
             'Verifie si le traitement est correct
             If (res.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 'Verifie si une erreur est retournée
-                If (res.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko) Then
+                If (res.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None) Then
                     'Essaie de fermer les fichiers ouverts par l'utilisateur
                     Dim myResCloseAllFiles As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     ' Closing the files is attempted only when the common tasks report Fail.

@@ -494,7 +494,7 @@ Friend Class AU4x8103 : Inherits AssignedUnitModel
             If loReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On Warning, files in the platform folders are closed before the warning is
                 ' returned. If that close is not Ready, its own state replaces the warning.
-                If loReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If loReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     ' Arret des échanges si erreur lors de la création du script en mode Archive (arret de la lesson) (TFS 6471/6475)
                     Dim poReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Resources), Me.Resources)
                     If poReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then

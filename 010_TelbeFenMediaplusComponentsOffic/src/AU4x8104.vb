@@ -478,7 +478,7 @@ Friend Class AU4x8104
 			If response.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				' On Cancel, files in the product folders are still closed before returning. A
 				' failure there takes precedence over the Cancel response.
-				If response.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+				If response.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
 					Dim rtnValue As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)
 					If rtnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 						TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

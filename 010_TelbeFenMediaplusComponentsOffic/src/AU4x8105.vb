@@ -456,7 +456,7 @@ Friend Class AU4x8105
             If etatRetour.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only a Ko state closes the files in the working folders before returning. Other
                 ' states that are not Ok are returned with the files left open.
-                If etatRetour.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If etatRetour.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim etatRetourBis As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If etatRetourBis.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -365,7 +365,7 @@ Friend Class AU4x8106
                If rState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                    ' Only this error closes the files before returning. Any other failed state
                    ' returns with the files left open.
-                   If rState.ReadyState = ReadyState.EnuReadyState.Ko Then
+                   If rState.ReadyState = ReadyState.EnuReadyState.None Then
                        rState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                        If rState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                            TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

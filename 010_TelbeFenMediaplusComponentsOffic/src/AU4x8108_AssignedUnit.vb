@@ -364,7 +364,7 @@ Partial Friend Class AU4x8108
 			oReadyState = My.Component.TestComplete.CommonTasks(Resources)
 			If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				'close all files in the jalralor files folders
-				If oReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
+				If oReadyState.ReadyState = ReadyState.EnuReadyState.None Then
 					'close all files in System Folder
 					Dim readyState1 As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
 					If readyState1.ReadyState <> ReadyState.EnuReadyState.Ok Then

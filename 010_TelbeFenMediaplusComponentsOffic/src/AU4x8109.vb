@@ -376,7 +376,7 @@ Friend Class AU4x8109
             If udtReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' On a Warning the files are still closed before the warning is returned. A
                 ' failure while closing takes precedence over the warning.
-                If udtReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If udtReadyState.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim udtReadyState0 As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Me.Resources), _
                                                             Paths.TemplateFolder(Me.Resources), _
                                                             Me.Resources)

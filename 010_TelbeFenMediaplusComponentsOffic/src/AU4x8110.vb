@@ -570,7 +570,7 @@ Friend Class AU4x8110
                 ' A CRITICAL state closes every file in the working and template folders before
                 ' returning. If that cleanup itself fails, its state is returned instead of the
                 ' original one. Other non-OK states return without any closing.
-                If objEtat.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If objEtat.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim objEtatCourant As Client.Plugin.Base.AssignedUnit.ReadyState
                     objEtatCourant = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Resources)
                     If objEtatCourant.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then

@@ -384,7 +384,7 @@ Friend Class AU4x8111
 
             If (result.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 
-                If (result.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko) Then
+                If (result.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.None) Then
                     Dim result2 As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If (result2.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")

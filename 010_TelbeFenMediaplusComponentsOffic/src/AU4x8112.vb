@@ -510,7 +510,7 @@ Friend Class AU4x8112
             ' closed first. If that closing fails, its state is returned instead of the Exit
             ' state.
             If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
-                If oReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
+                If oReadyState.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim oReadyState1 As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If oReadyState1.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")

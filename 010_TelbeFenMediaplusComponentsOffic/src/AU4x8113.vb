@@ -506,7 +506,7 @@ Friend Class AU4x8113
                 ''''-- Closes all Excel files in jalralor folder
                 ''''--
                 ''''--------------------------------------
-                If stcReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If stcReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim stcReadyStateBis As Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If stcReadyStateBis.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(MyBase.[GetType].ToString(), "TestComplete")

@@ -375,7 +375,7 @@ Friend Class AU4x8115
         Try
             testCompleteValidation = My.Component.TestComplete.CommonTasks(Resources)
             If testCompleteValidation.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                If testCompleteValidation.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If testCompleteValidation.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim validationResult As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If validationResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")

@@ -517,7 +517,7 @@ Class AU4x8116
             If resultState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Si VBS: Fermer tous les fichiers se trouvant dans le répertoire:
                 'c:\Documents and Settings\l'utilisateur courant\Mes Documents\Jalralor
-                If resultState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If resultState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     ' On Ko, files in the working folders are closed before returning. If
                     ' closing fails, its state is returned instead of the Ko state.
                     closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)

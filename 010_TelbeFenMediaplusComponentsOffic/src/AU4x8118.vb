@@ -441,7 +441,7 @@ Friend Class AU4x8118
       If Not riState.ReadyState = ReadyState.EnuReadyState.Ok Then
         ' On Continue, files in the source and template folders are still closed before the
         ' Continue state is returned. Any other non-Ok state is returned directly.
-        If riState.ReadyState = ReadyState.EnuReadyState.Ok Then
+        If riState.ReadyState = ReadyState.EnuReadyState.None Then
           Dim riState3 As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
           If Not riState3.ReadyState = ReadyState.EnuReadyState.Ok Then
             TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")

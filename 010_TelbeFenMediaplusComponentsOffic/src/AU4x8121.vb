@@ -355,7 +355,7 @@ Friend Class AU4x8121
             If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On Stopped, the files in the working and template folders are closed before
                 ' returning. If closing fails, its state is returned instead of r.
-                If r.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If r.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim closeState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")

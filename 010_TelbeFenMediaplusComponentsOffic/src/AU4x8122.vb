@@ -568,7 +568,7 @@ Friend Class AU4x8122
             If applicationValidInfos.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 'Vérifie qu'il ne reste pas d'autres fichiers dans les répertoires d'accueil 
                 '(données jalralor, fichiers templates, pc utilisateur, etc)
-                If applicationValidInfos.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If applicationValidInfos.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim applicationValidInfosCloseAllFilesInJalralorFolders As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If applicationValidInfosCloseAllFilesInJalralorFolders.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         ' Trace - Fin de la méthode

@@ -556,7 +556,7 @@ Friend Class AU4x8201
             oRs = My.Component.TestComplete.CommonTasks(MyBase.Resources)
             If oRs.ReadyState <> enuReadyState.Ok Then
                 Dim oRs2 As ReadyState
-                If oRs.ReadyState = enuReadyState.Ko Then
+                If oRs.ReadyState = enuReadyState.None Then
                     'Ferme tous les fichiers ouvert dans les dossier jalralor du user
                     oRs2 = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(MyBase.Resources), Paths.TemplateFolder(MyBase.Resources), MyBase.Resources)
                     If oRs2.ReadyState <> enuReadyState.Ok Then

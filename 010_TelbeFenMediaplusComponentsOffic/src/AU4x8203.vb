@@ -415,7 +415,7 @@ Friend Class AU4x8203
             ' itself is returned unless that cleanup fails, in which case the cleanup state is
             ' returned instead. Any other state other than Ok returns without cleanup.
             If uiReturnCode.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                If uiReturnCode.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If uiReturnCode.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim closeReturnCode As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If closeReturnCode.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         'Fin de trace

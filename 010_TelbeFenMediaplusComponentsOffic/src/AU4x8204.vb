@@ -543,7 +543,7 @@ Friend Class AU4x8204
             Dim oReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Resources)
             If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Close ALL the files in the \JALRALOR\ folders
-                If oReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If oReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim readyState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
                     If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         ' Trace Error

@@ -464,7 +464,7 @@ Friend Class AU4x8205
                 ' On a recoverable failure, the files in the working and template folders are
                 ' closed before returning. If that close fails, its state is returned instead
                 ' of the original one.
-                If oReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If oReadyState.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim oCloseReadyState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If oCloseReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -464,7 +464,7 @@ Friend Class AU4x8206
             If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Files are closed on an interruption only. Any other non-ready state returns
                 ' without cleanup.
-                If State.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If State.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim Resultat As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders( _
                         Paths(Me.Resources), Paths.TemplateFolder(Resources), Me.Resources)
                     If Resultat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then

@@ -434,7 +434,7 @@ Friend Class AU4x8207
             If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On Repair, all files in the working folders are closed first. If that close
                 ' fails, its state is returned instead of Repair.
-                If myReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If myReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim closeReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If closeReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.[GetType]().ToString(), "TestComplete")

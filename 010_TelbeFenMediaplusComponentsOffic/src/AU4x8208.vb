@@ -412,7 +412,7 @@ Friend Class AU4x8208
             ' A Warning first closes the files in the working and template folders before the
             ' warning is returned. Any other non-Ok state returns straight away.
             If rsReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
-                If rsReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If rsReadyState.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim commonRsReadyState As ReadyState
 
                     commonRsReadyState = V2016.Excel.AssignedUnits.My.Component.TestComplete.CloseAllFilesInJalralorFolders(

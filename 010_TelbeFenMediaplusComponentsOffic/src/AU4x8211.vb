@@ -435,7 +435,7 @@ Friend Class AU4x8211
 			Dim states As AssignedUnit.ReadyState
 			states = My.Component.TestComplete.CommonTasks(Resources)
 			If states.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-				If states.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+				If states.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
 					' A No state triggers a purge of the Jalralor folders before returning. If
 					' the purge itself fails, its state is returned instead.
 					Dim auReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)

@@ -515,7 +515,7 @@ Friend Class AU4x8212
             If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' Only a Failed state closes the files in the plug-in folders before
                 ' returning. Other non-Ok states return with the files left open.
-                If rs.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If rs.ReadyState = ReadyState.EnuReadyState.None Then
                     'Fermer tous les Fichiers du dossier Jalralor du Bureau
                     Dim HideJalralor As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If HideJalralor.ReadyState <> ReadyState.EnuReadyState.Ok Then

@@ -502,7 +502,7 @@ Class AU4x8213
             If funcResult.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' Only NoReady closes the files in the application folders before returning.
                 ' Any other non-Ready state returns with the files left as they are.
-                If funcResult.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If funcResult.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim newReturnValue As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
 
                     If newReturnValue.ReadyState <> ReadyState.EnuReadyState.Ok Then

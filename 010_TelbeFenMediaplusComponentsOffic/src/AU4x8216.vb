@@ -381,7 +381,7 @@ Friend Class AU4x8216
             If eReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On a common-tasks failure, the forced close is still attempted. If the
                 ' forced close fails, its state is returned instead of the original one.
-                If eReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If eReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim eRetour As AssignedUnit.ReadyState
                     eRetour = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Resources), Me.Paths.TemplateFolder(Resources), Me.Resources)
                     If eRetour.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then

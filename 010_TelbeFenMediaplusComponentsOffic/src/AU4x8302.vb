@@ -469,7 +469,7 @@ Friend Class AU4x8302 : Inherits AssignedUnitModel
 			If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				' Only a cancellation closes the files in the working and template folders; any
 				' other non-Ok state returns without closing them.
-				If state.ReadyState = ReadyState.EnuReadyState.Ok Then
+				If state.ReadyState = ReadyState.EnuReadyState.None Then
 					'if files which new path inside jalralor\ folders are already open and TestComplete is canceled, we must close it
 					Dim closeState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
 					If closeState.ReadyState <> ReadyState.EnuReadyState.Ok Then

@@ -481,7 +481,7 @@ Friend Class AU4x8303
                 ' Only a _False state closes the files in the working and template folders
                 ' before returning. Any other state other than _True returns with the files
                 ' left as they are.
-                If readyState.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If readyState.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim closeState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(resources), Me.Paths.TemplateFolder(resources), resources)
                     If closeState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

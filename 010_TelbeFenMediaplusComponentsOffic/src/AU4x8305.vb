@@ -452,7 +452,7 @@ Friend Class AU4x8305
             If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On Retry, all open files in the exercise folders are closed before Retry is
                 ' returned. Other non-Ready states return without closing anything.
-                If returnValue.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If returnValue.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     ' on ferme tous les fichiers qui sont ouverts dans l'environnement Excel
                     Dim rirtrn As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If rirtrn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then

@@ -435,7 +435,7 @@ Friend Class AU4x8306
             If enuAUState.ReadyState <> G.ReadyState.EnuReadyState.Ok Then
                 ' Only a Ko state closes the files in the working folders before returning.
                 ' Other non-Ok states are returned without closing.
-                If enuAUState.ReadyState = G.ReadyState.EnuReadyState.Ko Then
+                If enuAUState.ReadyState = G.ReadyState.EnuReadyState.None Then
                     Dim enuCloseState As G.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If enuCloseState.ReadyState <> G.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -436,7 +436,7 @@ Friend Class AU4x8307
                 ' When the state is RS_BeforeTestComplete, files in the working and template
                 ' folders are closed first. If that closing fails, its own state is returned
                 ' instead of the original one.
-                If oReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If oReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim oReturn As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
                     If oReturn.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -377,7 +377,7 @@ Friend Class AU4x8308
             If Not rsResult.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 'ferme tous les fichiers des dossiers de travail
-                If rsResult.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If rsResult.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     rsResult = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If Not (rsResult.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -407,7 +407,7 @@ Friend Class AU4x8309
             If Not returnState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' When CommonTasks reports Exception, files in the working folders are closed
                 ' before returning; if that close fails, its state replaces the original one.
-                If returnState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If returnState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim returnCloseAllFilesInJalralorFolders As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If Not returnCloseAllFilesInJalralorFolders.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -351,7 +351,7 @@ Friend Class AU4x8310
             ' critical one.
             enuReady = ExcelAU.TestComplete.CommonTasks(Me.Resources)
             If enuReady.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then
-                If enuReady.ReadyState = AU.ReadyState.EnuReadyState.Ko Then
+                If enuReady.ReadyState = AU.ReadyState.EnuReadyState.None Then
                     Dim closeReady As AU.ReadyState = ExcelAU.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If closeReady.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")

@@ -363,7 +363,7 @@ Friend Class AU4x8311
             If Not (currentState.ReadyState = EnuReadyState.Ok) Then
                 ' Open files are closed only when the common tasks report False. Any other
                 ' non-True state is returned with the files left as they are.
-                If (currentState.ReadyState = EnuReadyState.Ko) Then
+                If (currentState.ReadyState = EnuReadyState.None) Then
                     Dim readyStateCloseFile As UnitReadyState
                     'close files in JalralorPath if it's a no save close.
                     readyStateCloseFile = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)

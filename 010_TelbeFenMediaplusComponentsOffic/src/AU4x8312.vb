@@ -368,7 +368,7 @@ Friend Class AU4x8312
       If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
         ' On NotReady, files in the working folders are still closed. The original State is
         ' returned unless that closing fails.
-        If State.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+        If State.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
           Dim State2 As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
           If State2.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -401,7 +401,7 @@ Friend Class AU4x8313
                 ' state is still returned unless the close itself fails, in which case its state
                 ' is returned instead. Any other non-Ok state returns directly without closing
                 ' anything.
-                If rsRetour.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If rsRetour.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     'Close the other files open in jalralor folders
                     Dim rsRetourCloseFile As AssignedUnit.ReadyState
                     rsRetourCloseFile = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)

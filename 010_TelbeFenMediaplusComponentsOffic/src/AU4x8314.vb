@@ -462,7 +462,7 @@ Friend Class AU4x8314
             If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' On a warning, all files in the folders are closed before the warning is
                 ' returned. If closing fails, that failure is returned instead.
-                If result.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If result.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim result2 As ReadyState
                     result2 = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If result2.ReadyState <> ReadyState.EnuReadyState.Ok Then

@@ -393,7 +393,7 @@ Friend Class AU4x8402
             rs = My.Component.TestComplete.CommonTasks(Me.Resources)
 
             If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
-                If rs.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If rs.ReadyState = ReadyState.EnuReadyState.None Then
                     ' Only a Failed result closes the files in the working and template
                     ' folders before returning. Other non-ready states return with files left
                     ' open.

@@ -508,7 +508,7 @@ Friend Class AU4x8403
                 ' exercise folders before it is returned. A failed close replaces the
                 ' Complete state with its own result. Any other state that is not Ready
                 ' returns at once, without closing anything.
-                If rs.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If rs.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim resClose As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If Not resClose.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace((Me.GetType().ToString()), vcstrMethodName)

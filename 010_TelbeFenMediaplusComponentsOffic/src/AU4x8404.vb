@@ -828,7 +828,7 @@ Friend Class AU4x8404 : Inherits AssignedUnitModel
             If readyStateCommonTasks.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only a Stop state closes the files before returning. Any other non-Ok state
                 ' returns without closing files and without restoring the user's parameters.
-                If readyStateCommonTasks.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If readyStateCommonTasks.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     '
                     ' On ferme tous les fichiers ouverts lors du déroulement de l'AU (notamment les fichiers maîtres)
                     '

@@ -443,7 +443,7 @@ Friend Class AU4x8405
             ' When CommonTasks asks to close, the plug-in folders are cleaned before its state
             ' is returned. Any other non-Init state is returned without cleanup.
             If (objResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
-                If (objResult.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko) Then
+                If (objResult.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None) Then
                     Dim objResultClose As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
 
                     If (objResultClose.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then

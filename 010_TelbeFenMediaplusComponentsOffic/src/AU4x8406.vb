@@ -535,7 +535,7 @@ Friend Class AU4x8406
             If (RS.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 
                 '===> On test si RS = Annulation
-                If (RS.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko) Then
+                If (RS.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.None) Then
                     ' On Cancel, the files under the product folders are still closed. If that
                     ' close fails, its state is returned instead of the Cancel state.
                     Dim RS2 As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)

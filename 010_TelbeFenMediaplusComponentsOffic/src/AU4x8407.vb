@@ -436,7 +436,7 @@ Friend Class AU4x8407
             If TestComplete.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only a Fail from CommonTasks triggers closing all files before returning. Any
                 ' other state that is not Ok is returned without closing anything.
-                If TestComplete.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If TestComplete.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
 
                     Dim Result1 As AssignedUnit.ReadyState
                     Result1 = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)

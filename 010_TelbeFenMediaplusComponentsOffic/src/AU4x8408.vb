@@ -421,7 +421,7 @@ Friend Class AU4x8408
             ' Only a Failed state closes leftover files before returning. Any other non-Ok state
             ' is returned with the files still open.
             If Not currentReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                If currentReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If currentReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     'fermeture des fichiers non fermes
                     Dim closeReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If Not closeReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then

@@ -377,7 +377,7 @@ Friend Class AU4x8409
             ' instead if that close fails.
             If enuReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
-                If enuReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If enuReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     ' Files are closed even on this non-Ok path, so no working or template
                     ' file stays open after a completed unit.
                     Dim enuReadyStateCloseAllFile As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)

@@ -395,7 +395,7 @@ Friend Class AU4x8410
                 ' Only a Failed state triggers closing every file in the working and template
                 ' folders. Any other non-success is returned as is. If that cleanup itself fails,
                 ' its state is returned instead of the original one.
-                If ReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If ReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim FReadyState As AssignedUnit.ReadyState
                     FReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
                     If FReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then

@@ -506,7 +506,7 @@ Friend Class AU4x8411
                 ' When shared tasks return KoIgnore, files in the folders are still closed.
                 ' The KoIgnore state is returned unless that closing fails, in which case the
                 ' closing state is returned instead.
-                If stateOk.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If stateOk.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim stateOk2 As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If stateOk2.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

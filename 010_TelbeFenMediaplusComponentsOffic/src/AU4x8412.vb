@@ -435,7 +435,7 @@ Friend Class AU4x8412
 			If testCompleteState.ReadyState <> BaseAssignedUnit.ReadyState.EnuReadyState.Ok Then
 				' On Retest, files in the Jalralor folders are closed before Retest is
 				' returned. A failure while closing them is returned instead.
-				If testCompleteState.ReadyState = BaseAssignedUnit.ReadyState.EnuReadyState.Ko Then
+				If testCompleteState.ReadyState = BaseAssignedUnit.ReadyState.EnuReadyState.None Then
 					'Fermer tous les fichiers dans tous les dossiers Jalralor
 					Dim closeFilesState As BaseAssignedUnit.ReadyState = p.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
 					If closeFilesState.ReadyState <> BaseAssignedUnit.ReadyState.EnuReadyState.Ok Then

@@ -423,7 +423,7 @@ Friend Class AU4x8413
                 ' For the Unde state, files in the work folders are closed before the state is
                 ' returned. If that close fails, its own state is returned in place of the
                 ' original one.
-                If lorReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If lorReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim lorCloseState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If lorCloseState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -459,7 +459,7 @@ Friend Class AU4x8414
                 ' Only a Component_Error triggers cleanup of the working and template folders
                 ' before returning. Any other non-Ok result returns straight away with files left
                 ' open.
-                If result.ReadyState = Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If result.ReadyState = Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     'Ferme tous les fichiers presents dans les dossiers de travail et de modèles
                     Dim oReadyState As Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Me.Resources)
                     If oReadyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then

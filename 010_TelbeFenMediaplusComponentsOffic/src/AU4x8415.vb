@@ -356,7 +356,7 @@ Friend Class AU4x8415
             If Not (tmpReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 ' On Warning, the files in the exercise folders are closed before the warning
                 ' is returned. Any other non-Ok state returns without closing anything.
-                If (tmpReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko) Then
+                If (tmpReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None) Then
                     Dim tmpCloseReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If Not (tmpCloseReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

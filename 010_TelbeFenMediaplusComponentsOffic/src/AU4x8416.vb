@@ -425,7 +425,7 @@ Friend Class AU4x8416
             ' Fermer tous les fichiers
             poReadyState = My.Component.TestComplete.CommonTasks(Resources)
             If poReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                If poReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If poReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     ' Lancer un fermerTousClasseurs
                     Dim poReadyStateClose As Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If poReadyStateClose.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then

@@ -399,7 +399,7 @@ Friend Class AU4x8417
             state = My.Component.TestComplete.CommonTasks(Me.Resources)
             If state.ReadyState <> ReadyState.enuReadyState.Ok Then
                 ' L'objet initiateur la fin du test est l'application
-                If state.ReadyState = ReadyState.enuReadyState.Ko Then
+                If state.ReadyState = ReadyState.enuReadyState.None Then
 
                     Dim final As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If final.ReadyState <> ReadyState.enuReadyState.Ok Then

@@ -494,7 +494,7 @@ Friend Class AU4x8418
                 ' Only RunError closes the files in the working and template folders before
                 ' returning. Any other non-Ok state is returned with the files left open. If
                 ' that cleanup itself fails, its state replaces the original one.
-                If state.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If state.ReadyState = ReadyState.EnuReadyState.None Then
                     'Active Environment
                     Dim readyStateCloseWorkingFiles = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If readyStateCloseWorkingFiles.ReadyState <> ReadyState.EnuReadyState.Ok Then

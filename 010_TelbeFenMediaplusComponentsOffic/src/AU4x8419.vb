@@ -447,7 +447,7 @@ Friend Class AU4x8419
                 ' Only a Failed status triggers closing the files in the working folders before
                 ' leaving. If that close fails, its status is returned instead of the one from
                 ' CommonTasks. Any other non-success status is returned as it is.
-                If returnValue.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If returnValue.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim returnValue1 As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If returnValue1.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

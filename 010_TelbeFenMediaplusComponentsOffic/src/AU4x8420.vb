@@ -65,7 +65,7 @@ Friend Class AU4x8420
             If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only for Ko are the files in the working folders closed before returning. If
                 ' that close fails, its own state is returned instead of the Ko state.
-                If objReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If objReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim readyState As AssignedUnit.ReadyState
                     ' Other non-Ok states from CommonTasks return without closing any files.
                     readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)

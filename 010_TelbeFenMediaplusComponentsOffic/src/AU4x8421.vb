@@ -435,7 +435,7 @@ Friend Class AU4x8421 : Inherits AssignedUnitModel
                 ' When a close order is pending, files in the working and template folders are
                 ' closed. The original non-Valid state is still returned, so user parameters
                 ' are not restored on this path.
-                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
 
                     Dim readyStateCloseAllFilesInJalralorFolders As ReadyState =
                         My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)

@@ -452,7 +452,7 @@ Friend Class AU4x8422
                 ' other non-Ok state is returned directly. The original state is returned
                 ' unless the closing itself fails, and this path does not call
                 ' RestoreUserParameters.
-                If oReadyState.ReadyState = ReadyState.EnuReadyState.ShowDialogAndStartAgain Then
+                If oReadyState.ReadyState = ReadyState.EnuReadyState.None Then
 
                     ' AvoidingNonClosedDocument if the test is in RestartableBackgroundtest
                     oReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)

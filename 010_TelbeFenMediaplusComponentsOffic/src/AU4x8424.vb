@@ -389,7 +389,7 @@ Friend Class AU4x8424
             If lrsResponse.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 'If we were able to get information about user mode,
                 '    it is mandatory to close all documents in the program folders
-                If lrsResponse.ReadyState = AssignedUnit.ReadyState.enuReadyState.Ko Then
+                If lrsResponse.ReadyState = AssignedUnit.ReadyState.enuReadyState.None Then
                     Dim lrsCloseResponse As AssignedUnit.ReadyState
                     ' Files are closed only when the state is NotReady; any other non-ready state
                     ' returns without closing.

@@ -386,7 +386,7 @@ Ok:
             If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only AbortOk closes the files in the working and template folders before
                 ' returning. Every other state that is not Ready is returned unchanged.
-                If result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim ocReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
                     If ocReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

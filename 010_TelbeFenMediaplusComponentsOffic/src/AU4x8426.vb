@@ -399,7 +399,7 @@ Friend Class AU4x8426
             ' Only a ReadyNotOk state also closes the files in the working and template folders
             ' before returning. Any other non-OK state is returned without closing anything.
             If abc.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                If abc.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If abc.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim noCopy As AssignedUnit.ReadyState
                     noCopy = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If noCopy.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then

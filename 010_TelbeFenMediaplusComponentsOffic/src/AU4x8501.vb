@@ -355,7 +355,7 @@ Class AU4x8501
       If state.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
         ' On Stop, the exercise workbooks are still closed before the state is returned. Any
         ' other non-Ready state returns without closing them.
-        If state.ReadyState = Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+        If state.ReadyState = Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
           'Fermeture de tous les classeurs ouverts
           'On regarde si des classeurs dans le dossier d'origine n'ont pas été fermés
           Dim readyStateCloseAllFilesInJalralorFolders = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)

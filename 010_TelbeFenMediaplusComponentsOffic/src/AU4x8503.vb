@@ -596,7 +596,7 @@ Friend Class AU4x8503
             'Component.Paths used to referance files that are opened
             Dim rState As ReadyState = My.Component.TestComplete.CommonTasks(Resources)
             If rState.ReadyState <> ReadyState.EnuReadyState.Ok Then
-                If rState.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If rState.ReadyState = ReadyState.EnuReadyState.None Then
                     ' On a No state, the files in the working and template folders are closed
                     ' before the original state is returned. A failed close takes precedence and
                     ' its state is returned instead.

@@ -280,7 +280,7 @@ Friend Class AU4x8504
               If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                   ' On a technical failure the Jalralor folders are closed before returning, and
                   ' a failing close takes precedence over the original state.
-                  If (returnState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko) Then
+                  If (returnState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None) Then
                       Dim closeState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                       If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                           TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

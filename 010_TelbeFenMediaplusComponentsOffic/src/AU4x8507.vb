@@ -354,7 +354,7 @@ Class AU4x8507
             ' returned. If that closing fails, its own result is returned instead of r.
             Dim r As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Me.Resources)
             If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                If r.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko = True Then
+                If r.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None = True Then
                     'Fermeture des fichiers créés par l'utilisateur dans les dossiers Jalralor 
                     Dim rc As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Me.Resources), Paths.TemplateFolder(Resources), Resources)
                     If rc.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then

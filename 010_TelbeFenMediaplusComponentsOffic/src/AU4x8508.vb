@@ -421,7 +421,7 @@ Friend Class AU4x8508
             If Ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' Only on KO_WITH_MESSAGE are the exercise files closed before returning. If
                 ' that closing fails, its own state is returned instead of Ret.
-                If Ret.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If Ret.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim RetAux As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If RetAux.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -311,7 +311,7 @@ Friend Class AU4x8509
             Dim retour As jalralorMediaplusClientWinComponent.AssignedUnit.ReadyState
             retour = My.Component.TestComplete.CommonTasks(Resources)
             If retour.ReadyState <> jalralorMediaplusClientWinComponent.AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                If retour.ReadyState = jalralorMediaplusClientWinComponent.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If retour.ReadyState = jalralorMediaplusClientWinComponent.AssignedUnit.ReadyState.EnuReadyState.None Then
                     ' Only the Invalid state closes the files in the working and template
                     ' folders before returning. Any other non-Valid state returns with files
                     ' open and user settings not restored.

@@ -421,7 +421,7 @@ Friend Class AU4x8602
                 ' Only a Ko state tries to close every file in the working and template
                 ' folders. Even when that works, the original Ko is returned. Any other non-Ok
                 ' state is returned with no cleanup.
-                If enuAppState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If enuAppState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim enuState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If Not enuState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         outils.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

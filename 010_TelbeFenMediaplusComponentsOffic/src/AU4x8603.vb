@@ -367,7 +367,7 @@ Friend Class AU4x8603
 
       If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
-        If ReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+        If ReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
 
           Dim Result As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
           If Result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then

@@ -570,7 +570,7 @@ Friend Class AU4x8605
             ' returning. If that close fails, its state is returned in place of the original one.
             ' Other non-OK states return without closing anything.
             If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
-                If oReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If oReadyState.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim closeState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If closeState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         Call TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")

@@ -539,7 +539,7 @@ Friend Class AU4x8606
             If ready.ReadyState <> EnuReadyState.Ok Then
 
                 ' Vérifie si le fichier pénalisant est présent, si oui on le ferme avant de revenir au navigateur 
-                If ready.ReadyState = EnuReadyState.Ko Then
+                If ready.ReadyState = EnuReadyState.None Then
 
                     Dim closeReady As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
 

@@ -527,7 +527,7 @@ Friend Class AU4x8607
 
                 ' Si, bien que l'application ne soit pas prête, la suite du traitement prévoit
                 ' de la fermer, la suite du processus devient autorisée
-                If currentState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If currentState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     ' Si la fermeture échoue, renvoyer le readyState d'erreur
                     Dim result As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then

@@ -371,7 +371,7 @@ Friend Class AU4x8608
             paoReturn = My.Component.TestComplete.CommonTasks(Resources)
             If paoReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Les conventions ne sont pas respectées
-                If paoReturn.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If paoReturn.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     'On ferme tous les fichiers présent dans les dossiers utilisés par Jalralor
                     paoCloseReturn = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If paoCloseReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then

@@ -454,7 +454,7 @@ Me.Paths.WorkingFile(Me.Resources, CType(Me.Resources, V1.ResourceManager).GetSt
                 ' When the common tasks report Exception, the files in the working and template
                 ' folders are still closed. The original state is returned unless that closing
                 ' fails, in which case the closing state is returned instead.
-                If oState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If oState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim oState2 As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If oState2.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

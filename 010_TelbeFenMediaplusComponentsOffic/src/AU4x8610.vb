@@ -541,7 +541,7 @@ Friend Class AU4x8610
                 ' Even when the common tasks ask for reinitialisation, the files in the
                 ' working folders are closed first. A failed close returns its own state
                 ' instead of NeedInitialization.
-                If returnValue.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If returnValue.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     ' Sauvegarde de notre travail avant la fermeture
                     Dim Saved = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If Saved.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then

@@ -612,7 +612,7 @@ Friend Class AU4x8611
             ' closed before that state is returned. Any other non-Ready state returns at once.
             Dim objReadyState As AssignedUnit.ReadyState = MyComponent.TestComplete.CommonTasks(Resources)
             If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                If objReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If objReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     ' ##########################################################################################################
                     ' FERMETURE DE TOUS LES FICHIERS DU REPERTOIRE TEMPLATE
                     Dim objTestComplete As AssignedUnit.ReadyState = MyComponent.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)

@@ -413,7 +413,7 @@ Friend Class AU4x8612
             If Not ready.ReadyState = ReadyState.EnuReadyState.Ok Then
                 ' Only NotReady closes the files in the working and template folders before
                 ' returning. Any other state is returned with the files left open.
-                If ready.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If ready.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim readyClose = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If Not readyClose.ReadyState = ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -445,7 +445,7 @@ Class AU4x8613
                 ' Only NotReady triggers cleanup of the Jalralor folders before returning. Any
                 ' other non-Ready state returns with files left open. If the cleanup itself fails,
                 ' its result is returned instead of oRes.
-                If oRes.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If oRes.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim closeResult As ReadyState
                     closeResult = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Resources), Me.Paths.TemplateFolder(Resources), Resources)
                     If Not (closeResult.ReadyState = ReadyState.EnuReadyState.Ok) Then

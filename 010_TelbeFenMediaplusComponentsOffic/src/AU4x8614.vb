@@ -332,7 +332,7 @@ Friend Class AU4x8614
             If lreadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' Only Notready triggers closing files in the working and template folders. Any
                 ' other non-ready state is returned without that step.
-                If lreadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If lreadyState.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim lcloseReadyState As ReadyState = TestCompleteComponent.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If lcloseReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, NameOf(TestComplete))

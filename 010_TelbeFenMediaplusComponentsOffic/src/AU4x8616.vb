@@ -333,7 +333,7 @@ Friend Class AU4x8616
                 ' A Neutral state from CommonTasks still closes the files in the Jalralor
                 ' folders before returning. Any other non-Ok state returns at once without
                 ' closing them.
-                If resultat.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If resultat.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     ' On ferme le classeur de travail seulement si on est en licence formateur
                     Dim resultatInLicenceFormateur = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If resultatInLicenceFormateur.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then

@@ -409,7 +409,7 @@ Friend Class AU4x8703
                 ' A non-blocking warning still closes the files in the working and template
                 ' folders before the warning is returned. Any other non-success state returns
                 ' without closing them.
-                If returnState.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If returnState.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim closeState As ReadyState = APComponent.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     ' A failed close is returned in place of the warning.
                     If (closeState.ReadyState <> ReadyState.EnuReadyState.Ok) Then

@@ -696,7 +696,7 @@ Friend Class AU4x8704
             res = My.Component.TestComplete.CommonTasks(Resources)
             If Not res.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
-                If res.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If res.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
 
                     'Vérifie que les fichiers ne sont pas ouvert dans EXCEL
                     Dim reprise As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)

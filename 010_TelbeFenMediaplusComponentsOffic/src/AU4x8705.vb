@@ -570,7 +570,7 @@ Friend Class AU4x8705
             If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On StopError the exercise files are closed before the original state is
                 ' returned. If closing fails, its own state is returned instead.
-                If result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     'Fermer tous les fichiers Excel present dans le repertoire d'Exercice commencant par 0,P,A
                     Dim result2 As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If result2.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then

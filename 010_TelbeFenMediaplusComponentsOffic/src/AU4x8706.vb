@@ -512,7 +512,7 @@ Friend Class AU4x8706
             If NewReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On an error state, files still open from the exercise folders are closed. If
                 ' that close also fails, its state is returned in place of the original error.
-                If NewReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If NewReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     'S'il y a erreur pendant le test, on fait le nécessaire pour que les fichiers des dossiers de l'exercice soient fermés
                     Dim NewReadyState2 As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If NewReadyState2.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then

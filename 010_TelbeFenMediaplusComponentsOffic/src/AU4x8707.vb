@@ -490,7 +490,7 @@ Friend Class AU4x8707
             If retCode.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' On Cancel the folders are still closed. If that close fails, its code is
                 ' returned instead of the Cancel.
-                If retCode.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If retCode.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim closeCode As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If closeCode.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")

@@ -527,7 +527,7 @@ Friend Class AU4x8708
 
                 'Fermer le classeur EninfoEvaluation.xlsx si existant ou autre classeur ouvert sans sauvegarder de JalralorInfoEvaluation.xlsx
 
-                If lor_ReadyState.ReadyState = EnuReadyState.Ko Then
+                If lor_ReadyState.ReadyState = EnuReadyState.None Then
                     ' Only Runnable triggers closing the files in the product folders. Any
                     ' other state that is not Play is returned without closing anything.
                     Dim lor_ReadyStateCloseFile = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)

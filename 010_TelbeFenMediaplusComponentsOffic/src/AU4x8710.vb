@@ -516,7 +516,7 @@ Friend Class AU4x8710
             If isApplicationValidReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On StartAgain, files in the exercise and template folders are closed before
                 ' returning, so a restart does not find them still open.
-                If isApplicationValidReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If isApplicationValidReadyState.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim closeAllFileReadyState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If closeAllFileReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")

@@ -483,7 +483,7 @@ Friend Class AU4x8711
                 ' After an application error, files in the working and template folders are
                 ' closed before the error is returned. If that closing fails, its state is
                 ' returned instead.
-                If objAdmState.ReadyState = AssignedUnit.ReadyState.enuReadyState.Ko Then
+                If objAdmState.ReadyState = AssignedUnit.ReadyState.enuReadyState.None Then
                     Dim stateCloseAllFilesInJalralorFolders As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If stateCloseAllFilesInJalralorFolders.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")

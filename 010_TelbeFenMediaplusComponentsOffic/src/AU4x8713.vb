@@ -456,7 +456,7 @@ Class AU4x8713
             If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' Fermeture des fichiers ouverts depuis la racine ENIWORK et ENICORRECTION et sous répertoires
-                If result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim tmpResult As AssignedUnit.ReadyState
                     ' If the cleanup fails, its own state is returned in place of the
                     ' CommonTasks result.

@@ -534,7 +534,7 @@ Friend Class AU4x8714
             ' own state is returned instead. Any other non-Ok state is returned without
             ' closing anything.
             If rReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
-                If rReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If rReadyState.ReadyState = ReadyState.EnuReadyState.None Then
                     'Dans le cas d'alerte : fermeture de tous les fichiers dans le répertoire de travail et dans le répertoire Usr
                     Dim rState As PlugInBase.AssignedUnit.ReadyState = V2016.Excel.AssignedUnits.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If rState.ReadyState <> ReadyState.EnuReadyState.Ok Then

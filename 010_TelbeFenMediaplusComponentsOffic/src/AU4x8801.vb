@@ -568,7 +568,7 @@ Partial Friend Class AU4x8801
             If returnValue.ReadyState <> ReadyState.EnuReadyState.Ok Then
 
                 ' Verify if a running data exists
-                If returnValue.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If returnValue.ReadyState = ReadyState.EnuReadyState.None Then
 
                     ' Close all files in the working and template folders
                     Dim tempReturn As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)

@@ -451,7 +451,7 @@ Friend Class AU4x8802
             If objAppState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' A Ko state still closes the files in the Jalralor folders before returning.
                 ' A failure while closing takes priority over the original state.
-                If objAppState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If objAppState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
 
                     Dim closeState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then

@@ -454,7 +454,7 @@ Friend Class AU4x8803
             'Si le résultat est différent de OK 
             If Not Resultat.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Si on est inférieur à OK, c'est que c'est Completed
-                If Resultat.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If Resultat.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     'Fermeture de tous les fichiers dans c:\jalralor\office\fichiers ET c:\jalralor\office\gabarits
                     Dim closeResultat As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     ' A failed close takes precedence over the Completed state.

@@ -341,7 +341,7 @@ Friend Class AU4x8804
             If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On Retry, files in the working folders are closed first. The Retry state is
                 ' still returned unless that closing step itself fails.
-                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim readyState1 As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If readyState1.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -343,7 +343,7 @@ Friend Class AU4x8805
             If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On NOK, the files in the working folders are closed before returning. If that
                 ' close fails, its state is returned instead of the common-task state.
-                If objReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If objReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim AU109 As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If AU109.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -338,7 +338,7 @@ Friend Class AU4x8806
 
             state = My.Component.TestComplete.CommonTasks(Me.Resources)
             If (state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
-                If (state.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ko) Then
+                If (state.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.None) Then
                     ' When the common tasks fail, the unit's folders are still closed. If that
                     ' closing fails too, its state is returned instead of the original one.
                     Dim tmpState As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)

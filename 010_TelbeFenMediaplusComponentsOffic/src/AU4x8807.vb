@@ -442,7 +442,7 @@ Friend Class AU4x8807
                 Case Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok
                     'PreTest OK on poursuit
 
-                Case Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko
+                Case Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None
                     'Le Pretest a été annulé par l'utilisateur : 
                     'Fermetures des fichiers du dossier JalralorEdiWorking. 
                     Dim closeReadyState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)

@@ -476,7 +476,7 @@ Friend Class AU4x8808 : Inherits AssignedUnitModel
             If unReadyState.ReadyState <> (AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 ' When the common tasks report not ready, all working files are closed first.
                 ' A failure to close takes precedence over the original state.
-                If unReadyState.ReadyState = (AssignedUnit.ReadyState.EnuReadyState.Ko) Then
+                If unReadyState.ReadyState = (AssignedUnit.ReadyState.EnuReadyState.None) Then
                     Dim closeFilesState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If (closeFilesState.ReadyState <> (AssignedUnit.ReadyState.EnuReadyState.Ok)) Then
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

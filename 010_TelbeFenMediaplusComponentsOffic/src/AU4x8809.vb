@@ -341,7 +341,7 @@ Friend Class AU4x8809
             If testCumpleteValidation.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' An ItemCompleted state still needs the working folders emptied before it is
                 ' passed back; every other non-Ready state is returned unchanged.
-                If testCumpleteValidation.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If testCumpleteValidation.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim closeAllFilesToJalralorFooders As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
                     If closeAllFilesToJalralorFooders.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

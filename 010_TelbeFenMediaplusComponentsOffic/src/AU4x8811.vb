@@ -428,7 +428,7 @@ Friend Class AU4x8811
                 ' Only a NotReady state closes the files in the working and template folders
                 ' before returning; any other state that is not Ready is returned with the files
                 ' left open.
-                If ro.ReadyState = Base.AssignedUnit.ReadyState.enuReadyState.Ko Then
+                If ro.ReadyState = Base.AssignedUnit.ReadyState.enuReadyState.None Then
                     Dim roClose As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     ' If closing fails, its state is returned in place of the original one.
                     If roClose.ReadyState <> Base.AssignedUnit.ReadyState.enuReadyState.Ok Then

@@ -359,7 +359,7 @@ Friend Class AU4x8812
 
             Dim state As ReadyState = My.Component.TestComplete.CommonTasks(Resources)
             If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
-                If state.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If state.ReadyState = ReadyState.EnuReadyState.None Then
                     ' Only an Err state triggers this cleanup. If the cleanup itself fails,
                     ' its state is returned instead of the original error.
                     Dim rsAfterAction As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)

@@ -529,7 +529,7 @@ Friend Class AU4x8814
 
                 'Il est fort possible que cette vérification fasse échouer la fin du test
                 'Cela ne doit pas justifier à un arrêt, ce cas sera vu ultérieurement
-                If (riReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko) Then
+                If (riReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None) Then
 
                     'Fermeture de toutes les fenêtres développées par le joueur lors du test
                     Dim oReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)

@@ -465,7 +465,7 @@ Friend Class AU4x8815
             ' cleanup fails, its state is returned instead of the original one.
             If oReturnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Fermeture des document cree en utilisant l'automation
-                If oReturnState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If oReturnState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     ' Uses the same two folders as the normal cleanup further down.
                     Dim oAdditionalReturnState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), _
                                                                                                                                 Paths.TemplateFolder(Resources), _

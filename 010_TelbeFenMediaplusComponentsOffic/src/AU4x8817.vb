@@ -399,7 +399,7 @@ Friend Class AU4x8817
                 ' Only a False state closes the files in the working and template folders
                 ' before returning. Any other non-True state returns with no cleanup and with
                 ' user parameters not restored.
-                If prmiReadyState.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If prmiReadyState.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim pmriReadyState2 As ReadyState
                     pmriReadyState2 = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
 

@@ -476,7 +476,7 @@ Class AU4x8818
             ' If the common tasks report ReadyDisabled, the Jalralor folders are still cleaned
             ' before returning. A cleanup failure takes priority over the common-task state.
             If Not (applicationState.ReadyState = ReadyState.EnuReadyState.Ok) Then
-                If applicationState.ReadyState = ReadyState.EnuReadyState.Ko Then
+                If applicationState.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim folderState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If Not (folderState.ReadyState = ReadyState.EnuReadyState.Ok) Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

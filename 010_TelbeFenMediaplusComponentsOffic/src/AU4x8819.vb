@@ -392,7 +392,7 @@ Friend Class AU4x8819
                 ' On abort, files in the working and template folders are closed before the
                 ' abort state is returned. If that cleanup itself fails, its state is returned
                 ' instead of the abort.
-                If myReadyState.ReadyState = Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ko Then
+                If myReadyState.ReadyState = Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim myReadyState2 As Plugin.Base.AssignedUnit.ReadyState
                     myReadyState2 = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If myReadyState2.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then

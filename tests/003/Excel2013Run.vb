@@ -29,7 +29,11 @@ Public Class Excel2013Run
         End Using
     End Sub
 
+    Private ReadOnly installedOffice As String = Environment.GetEnvironmentVariable("OFFICE_VERSION")
+
+    ''' <summary>The machine has Excel 2013 installed (OFFICE_VERSION 15.0), run once already.</summary>
     Public Sub New()
+        Environment.SetEnvironmentVariable("OFFICE_VERSION", "15.0")
         SetFirstRunKey()
         SetStrings("Component", CommonStrings)
     End Sub
@@ -48,7 +52,7 @@ Public Class Excel2013Run
 
     ''' <summary>Writes the practice workbook: two sheets, the amounts to subtract in B5 and C5 of the first.</summary>
     Public Sub WritePracticeFile()
-        Dim excel As New Xl.ApplicationClass15()
+        Dim excel As New Xl.Application()
         Try
             Dim book As Xl.Workbook = excel.Workbooks.Add()
             Dim sales As Xl.Worksheet = CType(book.Sheets(1), Xl.Worksheet)
@@ -81,6 +85,7 @@ Public Class Excel2013Run
         For Each running As Xl._Application In Xl._Application.Running.ToList()
             running.Quit()
         Next
+        Environment.SetEnvironmentVariable("OFFICE_VERSION", installedOffice)
         MyBase.Dispose()
     End Sub
 

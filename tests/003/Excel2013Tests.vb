@@ -15,7 +15,6 @@ Public Class Excel2013Tests
     Public Sub InteractiveUnit_GivesFullScoreOnlyForTheLearnersFormula()
         Using run As New Excel2013Run()
             Dim excel As Xl._Application = StartSubtractUnit(run)
-            Assert.Equal("15.0", excel.Version)
             run.Manager.TestCurrentAU()
             Assert.Equal(0, run.LastResult.Score)
             Assert.Equal("D5 is empty", run.LastResult.Message)

@@ -312,6 +312,7 @@ Namespace Global.Microsoft.Office.Interop.Excel
                             x.Value = Nothing
                             x.Formula = Nothing
                             x.NumberFormat = "General"
+                            x.Formats.Clear()
                         End Sub)
             Return True
         End Function
@@ -373,13 +374,99 @@ Namespace Global.Microsoft.Office.Interop.Excel
             Return "='" & pioSheet.Name & "'!" & Address()
         End Function
 
-        Public Property ColumnWidth As Object = 8.43
-        Public Property RowHeight As Object = 15.0
-        Public Property HorizontalAlignment As Object = XlHAlign.xlHAlignGeneral
-        Public Property VerticalAlignment As Object = XlVAlign.xlVAlignBottom
-        Public Property WrapText As Object = False
-        Public Property Orientation As Object = XlOrientation.xlHorizontal
-        Public Property IndentLevel As Object = 0
+        ''' <summary>The width of the range's columns (the sheet keeps each column's), Null when they differ.</summary>
+        Public Property ColumnWidth As Object
+            Get
+                Return Same(Enumerable.Range(Column, LastColumn - Column + 1).Select(Function(c) pioSheet.ColumnWidth(c)))
+            End Get
+            Set(ByVal v As Object)
+                For c As Integer = Column To LastColumn
+                    pioSheet.ColumnWidths(c) = CDbl(v)
+                Next
+            End Set
+        End Property
+
+        ''' <summary>The height of the range's rows (the sheet keeps each row's), Null when they differ.</summary>
+        Public Property RowHeight As Object
+            Get
+                Return Same(Enumerable.Range(Row, LastRow - Row + 1).Select(Function(r) pioSheet.RowHeight(r)))
+            End Get
+            Set(ByVal v As Object)
+                For r As Integer = Row To LastRow
+                    pioSheet.RowHeights(r) = CDbl(v)
+                Next
+            End Set
+        End Property
+
+        Public Property HorizontalAlignment As Object
+            Get
+                Return GetFormat("HorizontalAlignment", XlHAlign.xlHAlignGeneral)
+            End Get
+            Set(ByVal v As Object)
+                SetFormat("HorizontalAlignment", v)
+            End Set
+        End Property
+
+        Public Property VerticalAlignment As Object
+            Get
+                Return GetFormat("VerticalAlignment", XlVAlign.xlVAlignBottom)
+            End Get
+            Set(ByVal v As Object)
+                SetFormat("VerticalAlignment", v)
+            End Set
+        End Property
+
+        Public Property WrapText As Object
+            Get
+                Return GetFormat("WrapText", False)
+            End Get
+            Set(ByVal v As Object)
+                SetFormat("WrapText", v)
+            End Set
+        End Property
+
+        Public Property Orientation As Object
+            Get
+                Return GetFormat("Orientation", XlOrientation.xlHorizontal)
+            End Get
+            Set(ByVal v As Object)
+                SetFormat("Orientation", v)
+            End Set
+        End Property
+
+        Public Property IndentLevel As Object
+            Get
+                Return GetFormat("IndentLevel", 0)
+            End Get
+            Set(ByVal v As Object)
+                SetFormat("IndentLevel", v)
+            End Set
+        End Property
+
+        ''' <summary>A format of the range's cells (each cell keeps its own): the value they share, Null when they differ.</summary>
+        Friend Function GetFormat(ByVal name As String, ByVal byDefault As Object) As Object
+            Dim used As IEnumerable(Of Cell) = CellsInUse().Select(Function(x) pioSheet.GetCell(x.Row, x.Column, False))
+            If Count > 100000 AndAlso used.Count() < Count Then used = used.Concat({Nothing})
+            Return Same(used.Select(Function(x)
+                                        Dim v As Object = Nothing
+                                        If x Is Nothing OrElse Not x.Formats.TryGetValue(name, v) Then v = byDefault
+                                        Return v
+                                    End Function))
+        End Function
+
+        Friend Sub SetFormat(ByVal name As String, ByVal v As Object)
+            ForEachCell(Sub(x) x.Formats(name) = v)
+        End Sub
+
+        ''' <summary>The value all answers share (numbers compared as numbers), else Null, as Excel answers.</summary>
+        Private Shared Function Same(ByVal values As IEnumerable(Of Object)) As Object
+            Dim first As Object = values.FirstOrDefault()
+            For Each v As Object In values.Skip(1)
+                Dim equal As Boolean = If(IsNumeric(v) AndAlso IsNumeric(first) AndAlso Not TypeOf v Is Boolean, CDbl(v) = CDbl(first), Object.Equals(v, first))
+                If Not equal Then Return DBNull.Value
+            Next
+            Return first
+        End Function
         ''' <summary>The cell's style (set by name or as a Style).</summary>
         Public Property Style As Object
             Get
@@ -390,8 +477,17 @@ Namespace Global.Microsoft.Office.Interop.Excel
                 ForEachCell(Sub(x) x.StyleName = styleName)
             End Set
         End Property
-        Public ReadOnly Property Font As New Font()
-        Public ReadOnly Property Interior As New Interior()
+        Public ReadOnly Property Font As Font
+            Get
+                Return New Font(Me)
+            End Get
+        End Property
+
+        Public ReadOnly Property Interior As Interior
+            Get
+                Return New Interior(Me)
+            End Get
+        End Property
 
         Public ReadOnly Property SparklineGroups As SparklineGroups
             Get
@@ -431,6 +527,9 @@ Namespace Global.Microsoft.Office.Interop.Excel
                     Dim t As Cell = target.pioSheet.GetCell(target.Row + x.Row - Row, target.Column + x.Column - Column, True)
                     If source IsNot Nothing Then
                         t.Value = source.Value : t.Formula = source.Formula : t.NumberFormat = source.NumberFormat
+                        For Each format As KeyValuePair(Of String, Object) In source.Formats
+                            t.Formats(format.Key) = format.Value
+                        Next
                     End If
                 Next
             End If
@@ -473,22 +572,207 @@ Namespace Global.Microsoft.Office.Interop.Excel
 
     End Class
 
+    ''' <summary>Formats under one prefix (Font., Interior.) of a range's cells, or of an object of its own (a chart's font).</summary>
+    Public MustInherit Class CellFormats
+        Private ReadOnly pioRange As Range
+        Private ReadOnly pioPrefix As String
+        Private ReadOnly pioOwn As New Dictionary(Of String, Object)
+
+        Protected Sub New(ByVal range As Range, ByVal prefix As String)
+            pioRange = range
+            pioPrefix = prefix
+        End Sub
+
+        Protected Function GetValue(ByVal name As String, ByVal byDefault As Object) As Object
+            If pioRange IsNot Nothing Then Return pioRange.GetFormat(pioPrefix & name, byDefault)
+            Dim v As Object = Nothing
+            Return If(pioOwn.TryGetValue(name, v), v, byDefault)
+        End Function
+
+        Protected Sub SetValue(ByVal name As String, ByVal v As Object)
+            If pioRange IsNot Nothing Then
+                pioRange.SetFormat(pioPrefix & name, v)
+            Else
+                pioOwn(name) = v
+            End If
+        End Sub
+    End Class
+
     Public Class Font
-        Public Property Bold As Object = False
-        Public Property Italic As Object = False
-        Public Property Underline As Object = XlUnderlineStyle.xlUnderlineStyleNone
-        Public Property Name As Object = "Calibri"
-        Public Property Size As Object = 11.0
-        Public Property Color As Object = 0
-        Public Property ColorIndex As Object = -4105
+        Inherits CellFormats
+
+        Public Sub New()
+            MyBase.New(Nothing, "Font.")
+        End Sub
+
+        Friend Sub New(ByVal range As Range)
+            MyBase.New(range, "Font.")
+        End Sub
+
+        Public Property Bold As Object
+            Get
+                Return GetValue("Bold", False)
+            End Get
+            Set(ByVal v As Object)
+                SetValue("Bold", v)
+            End Set
+        End Property
+
+        Public Property Italic As Object
+            Get
+                Return GetValue("Italic", False)
+            End Get
+            Set(ByVal v As Object)
+                SetValue("Italic", v)
+            End Set
+        End Property
+
+        ''' <summary>"Regular", "Bold", "Italic" or "Bold Italic", from Bold and Italic.</summary>
+        Public Property FontStyle As Object
+            Get
+                If TypeOf Bold Is DBNull OrElse TypeOf Italic Is DBNull Then Return DBNull.Value
+                If CBool(Bold) Then Return If(CBool(Italic), "Bold Italic", "Bold")
+                Return If(CBool(Italic), "Italic", "Regular")
+            End Get
+            Set(ByVal v As Object)
+                Bold = CStr(v).Contains("Bold")
+                Italic = CStr(v).Contains("Italic")
+            End Set
+        End Property
+
+        Public Property Underline As Object
+            Get
+                Return GetValue("Underline", XlUnderlineStyle.xlUnderlineStyleNone)
+            End Get
+            Set(ByVal v As Object)
+                SetValue("Underline", v)
+            End Set
+        End Property
+
+        Public Property Strikethrough As Object
+            Get
+                Return GetValue("Strikethrough", False)
+            End Get
+            Set(ByVal v As Object)
+                SetValue("Strikethrough", v)
+            End Set
+        End Property
+
+        Public Property Superscript As Object
+            Get
+                Return GetValue("Superscript", False)
+            End Get
+            Set(ByVal v As Object)
+                SetValue("Superscript", v)
+            End Set
+        End Property
+
+        Public Property Subscript As Object
+            Get
+                Return GetValue("Subscript", False)
+            End Get
+            Set(ByVal v As Object)
+                SetValue("Subscript", v)
+            End Set
+        End Property
+
+        Public Property Name As Object
+            Get
+                Return GetValue("Name", "Calibri")
+            End Get
+            Set(ByVal v As Object)
+                SetValue("Name", v)
+            End Set
+        End Property
+
+        Public Property Size As Object
+            Get
+                Return GetValue("Size", 11.0)
+            End Get
+            Set(ByVal v As Object)
+                SetValue("Size", v)
+            End Set
+        End Property
+
+        Public Property Color As Object
+            Get
+                Return GetValue("Color", 0)
+            End Get
+            Set(ByVal v As Object)
+                SetValue("Color", v)
+            End Set
+        End Property
+
+        Public Property ColorIndex As Object
+            Get
+                Return GetValue("ColorIndex", -4105)
+            End Get
+            Set(ByVal v As Object)
+                SetValue("ColorIndex", v)
+            End Set
+        End Property
     End Class
 
     Public Class Interior
-        Public Property Color As Object = 16777215
-        Public Property ColorIndex As Object = XlColorIndex.xlColorIndexNone
-        Public Property Pattern As Object = XlPattern.xlPatternNone
+        Inherits CellFormats
+
+        Friend Sub New(ByVal range As Range)
+            MyBase.New(range, "Interior.")
+        End Sub
+
+        Public Property Color As Object
+            Get
+                Return GetValue("Color", 16777215)
+            End Get
+            Set(ByVal v As Object)
+                SetValue("Color", v)
+            End Set
+        End Property
+
+        Public Property ColorIndex As Object
+            Get
+                Return GetValue("ColorIndex", XlColorIndex.xlColorIndexNone)
+            End Get
+            Set(ByVal v As Object)
+                SetValue("ColorIndex", v)
+            End Set
+        End Property
+
+        Public Property Pattern As Object
+            Get
+                Return GetValue("Pattern", XlPattern.xlPatternNone)
+            End Get
+            Set(ByVal v As Object)
+                SetValue("Pattern", v)
+            End Set
+        End Property
+
+        Public Property PatternColorIndex As Object
+            Get
+                Return GetValue("PatternColorIndex", XlColorIndex.xlColorIndexNone)
+            End Get
+            Set(ByVal v As Object)
+                SetValue("PatternColorIndex", v)
+            End Set
+        End Property
+
         Public Property ThemeColor As Object
-        Public Property TintAndShade As Object = 0
+            Get
+                Return GetValue("ThemeColor", Nothing)
+            End Get
+            Set(ByVal v As Object)
+                SetValue("ThemeColor", v)
+            End Set
+        End Property
+
+        Public Property TintAndShade As Object
+            Get
+                Return GetValue("TintAndShade", 0)
+            End Get
+            Set(ByVal v As Object)
+                SetValue("TintAndShade", v)
+            End Set
+        End Property
     End Class
 
 End Namespace

@@ -16,6 +16,8 @@ Namespace Global.Microsoft.Office.Interop.Excel
         Public Locked As Boolean = True
         Public Merged As Boolean
         Public StyleName As String = "Normal"
+        ''' <summary>The formats set on the cell (Font.Bold, Interior.Color, HorizontalAlignment, ...).</summary>
+        Public ReadOnly Formats As New Dictionary(Of String, Object)
     End Class
 
     ''' <summary>The worksheet's members (the interop's _Worksheet interface).</summary>
@@ -36,6 +38,19 @@ Namespace Global.Microsoft.Office.Interop.Excel
         Public Property AutoFilterMode As Boolean
         Public Property EnableSelection As Integer
         Public Property StandardWidth As Double = 8.43
+        ''' <summary>The widths and heights set on columns and rows; the others have the standard ones.</summary>
+        Friend ReadOnly ColumnWidths As New Dictionary(Of Integer, Double)
+        Friend ReadOnly RowHeights As New Dictionary(Of Integer, Double)
+
+        Friend Function ColumnWidth(ByVal c As Integer) As Object
+            Dim width As Double
+            Return If(ColumnWidths.TryGetValue(c, width), width, StandardWidth)
+        End Function
+
+        Friend Function RowHeight(ByVal r As Integer) As Object
+            Dim height As Double
+            Return If(RowHeights.TryGetValue(r, height), height, 15.0)
+        End Function
         Public ReadOnly Property Shapes As New Shapes()
         Public ReadOnly Property Comments As New Comments(Me)
         Public ReadOnly Property Tab As New Tab()

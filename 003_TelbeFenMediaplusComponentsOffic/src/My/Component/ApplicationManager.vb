@@ -1,4 +1,3 @@
-Imports System.Drawing.Printing
 Imports System.Globalization
 Imports System.Threading
 Imports System.Windows.Forms
@@ -43,7 +42,6 @@ Namespace My.Component
         Private Enum enuExceptionNumber
             ApplicationManager_IsApplicationAlive_Error = 64510130
             ApplicationManager_CreateNewApplication_Error = 64510131
-            ApplicationManager_IsPrinterExist_Error = 64510132
         End Enum
 
         ''' <summary>Paramètres de l'utilisateur sauvegardés au PreInit, restaurés au TestComplete.</summary>
@@ -122,7 +120,7 @@ Namespace My.Component
             TraceHelp.DebutTrace("ApplicationManager", "CreateNewApplication")
             Try
                 Dim before As Integer() = Process.GetProcessesByName(processName).Select(Function(p) p.Id).ToArray()
-                xlApp = New Microsoft.Office.Interop.Excel.ApplicationClass15
+                xlApp = New Microsoft.Office.Interop.Excel.Application
                 ' Le processus créé est celui qui n'existait pas avant la création.
                 xlProcess = Process.GetProcessesByName(processName).FirstOrDefault(Function(p) Not before.Contains(p.Id))
                 If xlProcess Is Nothing Then xlProcess = Process.GetProcessesByName(processName).First()
@@ -245,18 +243,6 @@ Namespace My.Component
         End Sub
 
         ''' <summary>
-        ''' Termine le processus Excel de cet identifiant (Excel fermé de force)
-        ''' </summary>
-        Friend Shared Sub CloseXlProcessByShell(ByVal processId As Integer)
-            TraceHelp.DebutTrace("ApplicationManager", "CloseXlProcessByShell")
-            Try
-                Process.GetProcessById(processId).Kill()
-            Catch ex As ArgumentException
-            End Try
-            TraceHelp.FinTrace("ApplicationManager", "CloseXlProcessByShell")
-        End Sub
-
-        ''' <summary>
         ''' Ferme l'application, le conteneur Html et la fenêtre d'attente
         ''' </summary>
         Friend Shared Sub Dispose()
@@ -265,47 +251,9 @@ Namespace My.Component
             CloseWaitDialog(WaitDialogManager.WaitDialogShowState.AfterQuitExercice)
         End Sub
 
-        ''' <summary>
-        ''' Vérifie si une imprimante est installée
-        ''' </summary>
-        ''' <remarks>Sans imprimante, l'exercice est passé avec un avertissement.</remarks>
-        Friend Shared Function IsPrinterExist(ByVal resources As Global.TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager) As ReadyState
-            TraceHelp.DebutTrace("ApplicationManager", "IsPrinterExist")
-            Try
-                If PrinterSettings.InstalledPrinters.Count = 0 Then
-                    Dim mMessageBoxContent As New MessageBoxContent With {
-                        .Message = resources.GetStringValue("General_Message_BA"),
-                        .Title = resources.GetStringValue("MessageBox_Title_Warning"),
-                        .Buttons = MessageBoxButtons.OK, .Icon = MessageBoxIcon.Warning}
-                    TraceHelp.FinTrace("ApplicationManager", "IsPrinterExist", "ShowDialogAndGoToNextAU")
-                    Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndGoToNextAU, mMessageBoxContent)
-                End If
-                TraceHelp.FinTrace("ApplicationManager", "IsPrinterExist", "Ok")
-                Return New ReadyState(ReadyState.EnuReadyState.Ok)
-            Catch ex As Exception
-                Dim mEx As New WindowsApplicationException("Une erreur est survenue durant l'appel de la méthode de vérification sur l'existence d'une imprimante", ex)
-                mEx.ErrorNumber = enuExceptionNumber.ApplicationManager_IsPrinterExist_Error
-                Trace.TraceError("Error : " & mEx.ToString())
-                TraceHelp.FinTrace("ApplicationManager", "IsPrinterExist")
-                Throw mEx
-            End Try
-        End Function
-
 #End Region
 
 #Region "HtmlContainerManager"
-
-        Friend Shared ReadOnly Property HtmlContainer() As HtmlContainerManager
-            Get
-                Return currentHtmlContainer
-            End Get
-        End Property
-
-        Friend Shared Sub InitHtmlContainer(ByVal formCaption As String)
-            ' An existing container is reused and only its caption changes.
-            If currentHtmlContainer Is Nothing Then currentHtmlContainer = New HtmlContainerManager()
-            currentHtmlContainer.SetCaption(formCaption)
-        End Sub
 
         ''' <summary>
         ''' Affiche le container Html, l'application étant cachée

@@ -60,7 +60,7 @@ Namespace Global.Microsoft.Office.Core
         Public ReadOnly Property TextFrame2 As New TextFrame2()
     End Class
 
-    ''' <summary>Les langues d'Office : par défaut celle de l'interface de la machine.</summary>
+    ''' <summary>Les langues d'Office : par défaut celle de l'interface de la machine, l'anglais (1033) sous la culture invariante.</summary>
     Partial Public Class LanguageSettings
         Private ReadOnly ids As New Dictionary(Of MsoAppLanguageID, Integer)
 
@@ -68,6 +68,7 @@ Namespace Global.Microsoft.Office.Core
             Get
                 Dim value As Integer
                 If ids.TryGetValue(Id, value) Then Return value
+                If CultureInfo.CurrentUICulture.Equals(CultureInfo.InvariantCulture) Then Return 1033
                 Return CultureInfo.CurrentUICulture.LCID
             End Get
             Set(value As Integer)

@@ -56,6 +56,13 @@ Namespace Global.Microsoft.Office.Interop.Excel
         xlSeriesAxis = 3
     End Enum
 
+    Public Enum XlBorderWeight
+        xlHairline = 1
+        xlThin = 2
+        xlMedium = -4138
+        xlThick = 4
+    End Enum
+
     Public Enum XlBordersIndex
         xlDiagonalDown = 5
         xlDiagonalUp = 6

@@ -1,5 +1,5 @@
 ' Stand-in for Excel's object model (Microsoft.Office.Interop.Excel): the further members the parts
-' reach, as plain state: a property keeps what is set (per arguments), a method does nothing.
+' reach, as plain state: a property keeps what is set (per arguments).
 Namespace Global.Microsoft.Office.Interop.Excel
 
     Partial Public Class Axis
@@ -10,54 +10,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
             End Get
             Set(ByVal value As Object)
                 pioState.SetValue("TickLabels", value, a1, a2)
-            End Set
-        End Property
-    End Class
-
-    Partial Public Class Border
-        Private ReadOnly pioState As New StandInState()
-        Public Property Color(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("Color", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("Color", value, a1, a2)
-            End Set
-        End Property
-        Public Property LineStyle(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("LineStyle", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("LineStyle", value, a1, a2)
-            End Set
-        End Property
-        Public Property TintAndShade(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("TintAndShade", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("TintAndShade", value, a1, a2)
-            End Set
-        End Property
-        Public Property Weight(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("Weight", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("Weight", value, a1, a2)
-            End Set
-        End Property
-    End Class
-
-    Partial Public Class Borders
-        Private ReadOnly pioState As New StandInState()
-        Default Public Property Item(ByVal index As Object, Optional ByVal a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("Item", Function() New Border(), index, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("Item", value, index, a2)
             End Set
         End Property
     End Class
@@ -150,45 +102,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
         End Function
     End Class
 
-    Partial Public Class DataLabels
-        Private ReadOnly pioState As New StandInState()
-        Public Function Delete(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Return Nothing
-        End Function
-        Public Property Item(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("Item", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("Item", value, a1, a2)
-            End Set
-        End Property
-        Public Property NumberFormat(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("NumberFormat", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("NumberFormat", value, a1, a2)
-            End Set
-        End Property
-        Public Property Position(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("Position", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("Position", value, a1, a2)
-            End Set
-        End Property
-        Public Property ShowCategoryName(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("ShowCategoryName", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("ShowCategoryName", value, a1, a2)
-            End Set
-        End Property
-    End Class
-
     Partial Public Class Filter
         Private ReadOnly pioState As New StandInState()
         Public Property Criteria1(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
@@ -213,42 +126,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
             End Get
             Set(ByVal value As Object)
                 pioState.SetValue("Operator", value, a1, a2)
-            End Set
-        End Property
-    End Class
-
-    Partial Public Class Font
-        Private ReadOnly pioState As New StandInState()
-        Public Property FontStyle(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("FontStyle", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("FontStyle", value, a1, a2)
-            End Set
-        End Property
-        Public Property Strikethrough(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("Strikethrough", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("Strikethrough", value, a1, a2)
-            End Set
-        End Property
-        Public Property Subscript(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("Subscript", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("Subscript", value, a1, a2)
-            End Set
-        End Property
-        Public Property Superscript(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("Superscript", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("Superscript", value, a1, a2)
             End Set
         End Property
     End Class
@@ -305,18 +182,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
             End Get
             Set(ByVal value As Object)
                 pioState.SetValue("ScreenTip", value, a1, a2)
-            End Set
-        End Property
-    End Class
-
-    Partial Public Class Interior
-        Private ReadOnly pioState As New StandInState()
-        Public Property PatternColorIndex(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("PatternColorIndex", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("PatternColorIndex", value, a1, a2)
             End Set
         End Property
     End Class
@@ -511,26 +376,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
         End Property
     End Class
 
-    Partial Public Class Points
-        Private ReadOnly pioState As New StandInState()
-        Public Property Count(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("Count", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("Count", value, a1, a2)
-            End Set
-        End Property
-        Public Property Item(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("Item", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("Item", value, a1, a2)
-            End Set
-        End Property
-    End Class
-
     Partial Public Class QueryTable
         Private ReadOnly pioState As New StandInState()
         Public Property AdjustColumnWidth(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
@@ -721,14 +566,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
 
     Partial Public Class Range
         Private ReadOnly pioState As New StandInState()
-        Public Property Borders(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("Borders", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("Borders", value, a1, a2)
-            End Set
-        End Property
         Public Property FormatConditions(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
             Get
                 Return pioState.GetValue("FormatConditions", Nothing, a1, a2)
@@ -796,100 +633,8 @@ Namespace Global.Microsoft.Office.Interop.Excel
         End Property
     End Class
 
-    Partial Public Class Scenario
-        Private ReadOnly pioState As New StandInState()
-        Public Function ChangeScenario(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Return Nothing
-        End Function
-        Public Property ChangingCells(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("ChangingCells", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("ChangingCells", value, a1, a2)
-            End Set
-        End Property
-        Public Property Comment(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("Comment", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("Comment", value, a1, a2)
-            End Set
-        End Property
-        Public Property [Name](Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("Name", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("Name", value, a1, a2)
-            End Set
-        End Property
-        Public Function Show(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Return Nothing
-        End Function
-        Public Property Values(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("Values", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("Values", value, a1, a2)
-            End Set
-        End Property
-    End Class
-
-    Partial Public Class Scenarios
-        Private ReadOnly pioState As New StandInState()
-        Public Property Count(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("Count", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("Count", value, a1, a2)
-            End Set
-        End Property
-        Public Property Item(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("Item", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("Item", value, a1, a2)
-            End Set
-        End Property
-    End Class
-
     Partial Public Class Series
         Private ReadOnly pioState As New StandInState()
-        Public Function ApplyDataLabels(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Return Nothing
-        End Function
-        Public Property Border(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("Border", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("Border", value, a1, a2)
-            End Set
-        End Property
-        Public Function DataLabels(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Return Nothing
-        End Function
-        Public Property Format(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("Format", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("Format", value, a1, a2)
-            End Set
-        End Property
-        Public Property Points(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("Points", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("Points", value, a1, a2)
-            End Set
-        End Property
         Public Function [Select](Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
             Return Nothing
         End Function
@@ -921,14 +666,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
                 pioState.SetValue("ControlFormat", value, a1, a2)
             End Set
         End Property
-        Public Property Fill(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("Fill", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("Fill", value, a1, a2)
-            End Set
-        End Property
         Public Property FormControlType(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
             Get
                 Return pioState.GetValue("FormControlType", Nothing, a1, a2)
@@ -945,9 +682,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
                 pioState.SetValue("Locked", value, a1, a2)
             End Set
         End Property
-        Public Function PictureFormat(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Return Nothing
-        End Function
         Public Function ScaleHeight(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
             Return Nothing
         End Function
@@ -1113,13 +847,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
         End Property
     End Class
 
-    Partial Public Class Window
-        Private ReadOnly pioState As New StandInState()
-        Public Function Split(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Return Nothing
-        End Function
-    End Class
-
     Partial Public Class Windows
         Private ReadOnly pioState As New StandInState()
         Public Function Forms(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
@@ -1222,14 +949,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
             End Get
             Set(ByVal value As Object)
                 pioState.SetValue("Outline", value, a1, a2)
-            End Set
-        End Property
-        Public Property Scenarios(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("Scenarios", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("Scenarios", value, a1, a2)
             End Set
         End Property
         Public Property VPageBreaks(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object

@@ -25,13 +25,139 @@ Namespace Global.Microsoft.Office.Interop.Excel
     Public Class SlicerItem
     End Class
 
-    Public Class Points
-    End Class
-
+    ''' <summary>A point of a series: its value's place (1-based) and its data label.</summary>
     Public Class Point
+        Friend ReadOnly Index As Integer
+        Public Property HasDataLabel As Boolean
+        Public ReadOnly Property Border As New Border()
+        Public ReadOnly Property Format As New ChartFormat()
+        ''' <summary>S(series' order)P(point's place), as Excel names a selected point.</summary>
+        Public ReadOnly Property Name As String
+
+        Friend Sub New(ByVal order As Integer, ByVal index As Integer)
+            Me.Index = index
+            Name = "S" & order & "P" & index
+            DataLabel = New DataLabel(Me)
+        End Sub
+
+        Public ReadOnly Property DataLabel As DataLabel
+
+        Public Function ApplyDataLabels(Optional ByVal Type As Object = Nothing) As Object
+            HasDataLabel = Type Is Nothing OrElse TypeOf Type Is System.Reflection.Missing OrElse CInt(Type) <> XlDataLabelsType.xlDataLabelsShowNone
+            Return True
+        End Function
     End Class
 
+    Public Class Points
+        Inherits Collection(Of Point)
+
+        Friend Sub New(ByVal points As IEnumerable(Of Point))
+            Items.AddRange(points)
+        End Sub
+    End Class
+
+    ''' <summary>A point's label: where it stands (Top follows its place and its position) and what it shows.</summary>
+    Public Class DataLabel
+        Private ReadOnly pioPoint As Point
+
+        Friend Sub New(ByVal point As Point)
+            pioPoint = point
+        End Sub
+
+        ''' <summary>Outside the end of a column by default, as Excel places a clustered column's labels.</summary>
+        Public Property Position As XlDataLabelPosition = XlDataLabelPosition.xlLabelPositionOutsideEnd
+        Public Property ShowValue As Boolean = True
+        Public Property ShowCategoryName As Boolean
+        Public Property ShowSeriesName As Boolean
+        Public Property NumberFormat As String = "General"
+
+        Public ReadOnly Property Top As Double
+            Get
+                Dim shift As Double
+                Select Case Position
+                    Case XlDataLabelPosition.xlLabelPositionOutsideEnd : shift = -14
+                    Case XlDataLabelPosition.xlLabelPositionInsideEnd : shift = 4
+                    Case XlDataLabelPosition.xlLabelPositionInsideBase : shift = 80
+                    Case Else : shift = 40
+                End Select
+                Return 20 + 12 * pioPoint.Index + shift
+            End Get
+        End Property
+
+        Public Function Delete() As Object
+            pioPoint.HasDataLabel = False
+            Return True
+        End Function
+    End Class
+
+    ''' <summary>The labels of a series' points: an answer they don't share is Null, as Excel answers.</summary>
     Public Class DataLabels
+        Private ReadOnly pioPoints As List(Of Point)
+
+        Friend Sub New(ByVal points As IEnumerable(Of Point))
+            pioPoints = points.ToList()
+        End Sub
+
+        Public ReadOnly Property Count As Integer
+            Get
+                Return pioPoints.Count
+            End Get
+        End Property
+
+        Default Public ReadOnly Property Item(ByVal Index As Object) As DataLabel
+            Get
+                Return pioPoints(CInt(Index) - 1).DataLabel
+            End Get
+        End Property
+
+        Private Function Common(Of T)(ByVal read As Func(Of DataLabel, T)) As Object
+            Dim labelled As List(Of Point) = pioPoints.Where(Function(p) p.HasDataLabel).ToList()
+            If labelled.Count = 0 Then Throw New System.Runtime.InteropServices.COMException("The series has no data labels.")
+            Dim first As T = read(labelled(0).DataLabel)
+            If labelled.Any(Function(p) Not Object.Equals(read(p.DataLabel), first)) Then Return DBNull.Value
+            Return first
+        End Function
+
+        Public Property Position As Object
+            Get
+                Return Common(Function(l) l.Position)
+            End Get
+            Set(ByVal v As Object)
+                pioPoints.ForEach(Sub(p) p.DataLabel.Position = CType(CInt(v), XlDataLabelPosition))
+            End Set
+        End Property
+
+        Public Property ShowCategoryName As Object
+            Get
+                Return Common(Function(l) l.ShowCategoryName)
+            End Get
+            Set(ByVal v As Object)
+                pioPoints.ForEach(Sub(p) p.DataLabel.ShowCategoryName = CBool(v))
+            End Set
+        End Property
+
+        Public Property ShowValue As Object
+            Get
+                Return Common(Function(l) l.ShowValue)
+            End Get
+            Set(ByVal v As Object)
+                pioPoints.ForEach(Sub(p) p.DataLabel.ShowValue = CBool(v))
+            End Set
+        End Property
+
+        Public Property NumberFormat As Object
+            Get
+                Return Common(Function(l) l.NumberFormat)
+            End Get
+            Set(ByVal v As Object)
+                pioPoints.ForEach(Sub(p) p.DataLabel.NumberFormat = CStr(v))
+            End Set
+        End Property
+
+        Public Function Delete() As Object
+            pioPoints.ForEach(Sub(p) p.HasDataLabel = False)
+            Return True
+        End Function
     End Class
 
     Public Class FormatCondition
@@ -41,10 +167,92 @@ Namespace Global.Microsoft.Office.Interop.Excel
         Inherits Collection(Of FormatCondition)
     End Class
 
+    ''' <summary>A worksheet's scenarios (What-If analysis), or one of them.</summary>
     Public Class Scenarios
+        Inherits Collection(Of Scenario)
+
+        Private ReadOnly pioSheet As Worksheet
+
+        Friend Sub New(ByVal sheet As Worksheet)
+            pioSheet = sheet
+        End Sub
+
+        ''' <summary>A new scenario: its changing cells (a range or an address) and their values, in order.</summary>
+        Public Function Add(ByVal Name As String, ByVal ChangingCells As Object, Optional ByVal Values As Object = Nothing, Optional ByVal Comment As Object = Nothing, Optional ByVal Locked As Object = Nothing, Optional ByVal Hidden As Object = Nothing) As Scenario
+            If Items.Any(Function(s) String.Equals(s.Name, Name, StringComparison.OrdinalIgnoreCase)) Then Throw New System.Runtime.InteropServices.COMException("A scenario named '" & Name & "' already exists.")
+            Dim item As New Scenario(pioSheet, Me) With {.Name = Name, .Comment = If(Comment Is Nothing OrElse TypeOf Comment Is System.Reflection.Missing, "", CStr(Comment))}
+            item.ChangeScenario(ChangingCells, Values)
+            Items.Add(item)
+            Return item
+        End Function
+
+        Friend Sub Remove(ByVal item As Scenario)
+            Items.Remove(item)
+        End Sub
     End Class
 
     Public Class Scenario
+        Private ReadOnly pioSheet As Worksheet
+        Private ReadOnly pioParent As Scenarios
+        Private pioCells As Range
+        Private pioValues As Object() = {}
+
+        Friend Sub New(ByVal sheet As Worksheet, ByVal parent As Scenarios)
+            pioSheet = sheet
+            pioParent = parent
+        End Sub
+
+        Public Property Name As String
+        Public Property Comment As String
+
+        Public ReadOnly Property ChangingCells As Range
+            Get
+                Return pioCells
+            End Get
+        End Property
+
+        ''' <summary>The values of the changing cells (a 1-based array), or the one at that index.</summary>
+        Public ReadOnly Property Values(Optional ByVal Index As Object = Nothing) As Object
+            Get
+                If Index IsNot Nothing AndAlso Not TypeOf Index Is System.Reflection.Missing Then Return pioValues(CInt(Index) - 1)
+                Dim all As Array = Array.CreateInstance(GetType(Object), New Integer() {pioValues.Length}, New Integer() {1})
+                For i As Integer = 0 To pioValues.Length - 1
+                    all.SetValue(pioValues(i), i + 1)
+                Next
+                Return all
+            End Get
+        End Property
+
+        ''' <summary>New changing cells and values: the cells' current values when no values are given.</summary>
+        Public Function ChangeScenario(ByVal ChangingCells As Object, Optional ByVal Values As Object = Nothing) As Object
+            pioCells = If(TypeOf ChangingCells Is Range, CType(ChangingCells, Range), pioSheet.Range(CStr(ChangingCells)))
+            Dim cells As List(Of Range) = pioCells.CellsInUse().ToList()
+            If Values Is Nothing OrElse TypeOf Values Is System.Reflection.Missing Then
+                pioValues = cells.Select(Function(c) c.Value).ToArray()
+            ElseIf TypeOf Values Is Array Then
+                pioValues = CType(Values, Array).Cast(Of Object)().ToArray()
+            Else
+                pioValues = {Values}
+            End If
+            If pioValues.Length <> cells.Count Then Throw New System.Runtime.InteropServices.COMException("The scenario has " & cells.Count & " changing cells and " & pioValues.Length & " values.")
+            Return True
+        End Function
+
+        ''' <summary>Puts the scenario's values in its changing cells (a number typed as text is a number).</summary>
+        Public Function Show() As Object
+            Dim cells As List(Of Range) = pioCells.CellsInUse().ToList()
+            For i As Integer = 0 To cells.Count - 1
+                Dim number As Double
+                Dim v As Object = pioValues(i)
+                If TypeOf v Is String AndAlso Double.TryParse(CStr(v), Globalization.NumberStyles.Float, Globalization.CultureInfo.CurrentCulture, number) Then v = number
+                cells(i).Value = v
+            Next
+            Return True
+        End Function
+
+        Public Sub Delete()
+            pioParent.Remove(Me)
+        End Sub
     End Class
 
     Public Class ChartGroups
@@ -72,10 +280,137 @@ Namespace Global.Microsoft.Office.Interop.Excel
     Public Class DrawingObjects
     End Class
 
+    ''' <summary>A range's borders, each edge a Border; setting a format on them sets it on the four edges.</summary>
     Public Class Borders
+        Private ReadOnly pioRange As Range
+
+        Friend Sub New(ByVal range As Range)
+            pioRange = range
+        End Sub
+
+        Default Public ReadOnly Property Item(ByVal Index As Object) As Border
+            Get
+                Return New Border(pioRange, CType(CInt(Index), XlBordersIndex))
+            End Get
+        End Property
+
+        Private ReadOnly Property Edges As Border()
+            Get
+                Return {Item(XlBordersIndex.xlEdgeLeft), Item(XlBordersIndex.xlEdgeTop), Item(XlBordersIndex.xlEdgeBottom), Item(XlBordersIndex.xlEdgeRight)}
+            End Get
+        End Property
+
+        Public WriteOnly Property LineStyle As Object
+            Set(ByVal v As Object)
+                For Each edge As Border In Edges
+                    edge.LineStyle = v
+                Next
+            End Set
+        End Property
+
+        Public WriteOnly Property Weight As Object
+            Set(ByVal v As Object)
+                For Each edge As Border In Edges
+                    edge.Weight = v
+                Next
+            End Set
+        End Property
+
+        Public WriteOnly Property ColorIndex As Object
+            Set(ByVal v As Object)
+                For Each edge As Border In Edges
+                    edge.ColorIndex = v
+                Next
+            End Set
+        End Property
     End Class
 
+    ''' <summary>A border: an edge of a range (kept by the cells along it), or a chart element's own.</summary>
     Public Class Border
+        Inherits CellFormats
+
+        Public Sub New()
+            MyBase.New(Nothing, "Border.")
+        End Sub
+
+        Friend Sub New(ByVal range As Range, ByVal index As XlBordersIndex)
+            MyBase.New(EdgeCells(range, index), "Borders." & CInt(index) & ".")
+        End Sub
+
+        ''' <summary>The cells along that edge of the range (all its cells for the inside and diagonal lines).</summary>
+        Private Shared Function EdgeCells(ByVal range As Range, ByVal index As XlBordersIndex) As Range
+            Select Case index
+                Case XlBordersIndex.xlEdgeLeft : Return range.Resize(ColumnSize:=1)
+                Case XlBordersIndex.xlEdgeRight : Return range.Offset(ColumnOffset:=range.LastColumn - range.Column).Resize(ColumnSize:=1)
+                Case XlBordersIndex.xlEdgeTop : Return range.Resize(RowSize:=1)
+                Case XlBordersIndex.xlEdgeBottom : Return range.Offset(RowOffset:=range.LastRow - range.Row).Resize(RowSize:=1)
+                Case Else : Return range
+            End Select
+        End Function
+
+        Public Property LineStyle As Object
+            Get
+                Return GetValue("LineStyle", XlLineStyle.xlLineStyleNone)
+            End Get
+            Set(ByVal v As Object)
+                SetValue("LineStyle", v)
+            End Set
+        End Property
+
+        Public Property Weight As Object
+            Get
+                Return GetValue("Weight", XlBorderWeight.xlThin)
+            End Get
+            Set(ByVal v As Object)
+                SetValue("Weight", v)
+            End Set
+        End Property
+
+        Public Property ColorIndex As Object
+            Get
+                Return GetValue("ColorIndex", XlColorIndex.xlColorIndexAutomatic)
+            End Get
+            Set(ByVal v As Object)
+                SetValue("ColorIndex", v)
+            End Set
+        End Property
+
+        Public Property Color As Object
+            Get
+                Return GetValue("Color", 0)
+            End Get
+            Set(ByVal v As Object)
+                SetValue("Color", v)
+            End Set
+        End Property
+
+        Public Property TintAndShade As Object
+            Get
+                Return GetValue("TintAndShade", 0)
+            End Get
+            Set(ByVal v As Object)
+                SetValue("TintAndShade", v)
+            End Set
+        End Property
+    End Class
+
+    ''' <summary>A chart element's format: its fill.</summary>
+    Public Class ChartFormat
+        Public ReadOnly Property Fill As New FillFormat()
+    End Class
+
+    Public Class FillFormat
+        Public ReadOnly Property ForeColor As New ColorFormat()
+        Public ReadOnly Property BackColor As New ColorFormat()
+        Public Property Visible As Microsoft.Office.Core.MsoTriState = Microsoft.Office.Core.MsoTriState.msoTrue
+
+        Public Sub Solid()
+            Visible = Microsoft.Office.Core.MsoTriState.msoTrue
+        End Sub
+    End Class
+
+    Public Class ColorFormat
+        Public Property RGB As Integer
     End Class
 
     Public Class ListObject
@@ -319,7 +654,52 @@ Namespace Global.Microsoft.Office.Interop.Excel
         Public Property Name As String
         ''' <summary>=SERIES(name,categories,values,order)</summary>
         Public Property Formula As String
+        Private ReadOnly pioPoints As New List(Of Point)
+        Public ReadOnly Property Border As New Border()
+        Public ReadOnly Property Format As New ChartFormat()
+
+        ''' <summary>The series' points, one per cell of the values that its formula names.</summary>
+        Private Function PointList() As List(Of Point)
+            Dim args As String() = If(Formula, "").Split(","c)
+            Dim count As Integer = 0
+            If args.Length >= 3 Then
+                Dim m As Text.RegularExpressions.Match = Text.RegularExpressions.Regex.Match(args(2), "\$?([A-Z]+)\$?(\d+)(?::\$?([A-Z]+)\$?(\d+))?$")
+                If m.Success Then
+                    count = If(m.Groups(3).Success, (Math.Abs(CInt(m.Groups(4).Value) - CInt(m.Groups(2).Value)) + 1) * (Math.Abs(_Worksheet.ColumnNumber(m.Groups(3).Value) - _Worksheet.ColumnNumber(m.Groups(1).Value)) + 1), 1)
+                End If
+            End If
+            While pioPoints.Count < count
+                pioPoints.Add(New Point(If(args.Length >= 4, CInt(Val(args(3))), 1), pioPoints.Count + 1))
+            End While
+            If pioPoints.Count > count Then pioPoints.RemoveRange(count, pioPoints.Count - count)
+            Return pioPoints
+        End Function
+
+        Public Function Points(Optional ByVal Index As Object = Nothing) As Object
+            If Index Is Nothing OrElse TypeOf Index Is System.Reflection.Missing Then Return New Points(PointList())
+            Return PointList()(CInt(Index) - 1)
+        End Function
+
+        ''' <summary>True when a point of the series has its label; setting it labels or unlabels them all.</summary>
         Public Property HasDataLabels As Boolean
+            Get
+                Return PointList().Any(Function(p) p.HasDataLabel)
+            End Get
+            Set(ByVal v As Boolean)
+                PointList().ForEach(Sub(p) p.HasDataLabel = v)
+            End Set
+        End Property
+
+        Public Function ApplyDataLabels(Optional ByVal Type As Object = Nothing, Optional ByVal LegendKey As Object = Nothing, Optional ByVal AutoText As Object = Nothing, Optional ByVal HasLeaderLines As Object = Nothing) As Object
+            PointList().ForEach(Sub(p) p.ApplyDataLabels(Type))
+            Return True
+        End Function
+
+        Public Function DataLabels(Optional ByVal Index As Object = Nothing) As Object
+            Dim all As New DataLabels(PointList())
+            If Index Is Nothing OrElse TypeOf Index Is System.Reflection.Missing Then Return all
+            Return all(Index)
+        End Function
     End Class
 
     Public Class SeriesCollection

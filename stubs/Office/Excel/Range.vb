@@ -483,6 +483,12 @@ Namespace Global.Microsoft.Office.Interop.Excel
             End Get
         End Property
 
+        Public ReadOnly Property Borders As Borders
+            Get
+                Return New Borders(Me)
+            End Get
+        End Property
+
         Public ReadOnly Property Interior As Interior
             Get
                 Return New Interior(Me)

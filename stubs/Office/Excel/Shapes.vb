@@ -1,5 +1,7 @@
 ' Stand-in for Excel's object model (Microsoft.Office.Interop.Excel): a sheet's drawn objects
 ' (shapes, charts, controls), as plain state.
+Imports System.Xml.Linq
+
 Namespace Global.Microsoft.Office.Interop.Excel
 
     Public Class Shape
@@ -12,6 +14,12 @@ Namespace Global.Microsoft.Office.Interop.Excel
         Public Property Height As Single
         Public Property Rotation As Single
         Public Property ZOrderPosition As Integer
+        Public ReadOnly Property PictureFormat As PictureFormat
+        Public ReadOnly Property Fill As New FillFormat()
+
+        Public Sub New()
+            PictureFormat = New PictureFormat(Me)
+        End Sub
 
         Public Sub Delete()
         End Sub
@@ -19,6 +27,65 @@ Namespace Global.Microsoft.Office.Interop.Excel
 
     Public Class Shapes
         Inherits Collection(Of Shape)
+
+        Friend Sub Add(ByVal item As Shape)
+            Items.Add(item)
+        End Sub
+
+        ''' <summary>The shapes as the workbook's file keeps them.</summary>
+        Friend Iterator Function ToXml() As IEnumerable(Of XElement)
+            For Each item As Shape In Items
+                Yield New XElement("Shape", New XAttribute("Name", item.Name), New XAttribute("Type", CInt(item.Type)), New XAttribute("Left", item.Left), New XAttribute("Top", item.Top),
+                                   New XAttribute("Width", item.Width), New XAttribute("Height", item.Height), New XAttribute("Rotation", item.Rotation), New XAttribute("ColorType", CInt(item.PictureFormat.ColorType)))
+            Next
+        End Function
+
+        Friend Sub FromXml(ByVal x As XElement)
+            Dim number As Func(Of String, Single) = Function(name) Single.Parse(x.Attribute(name).Value, Globalization.CultureInfo.InvariantCulture)
+            Dim item As New Shape With {.Name = x.Attribute("Name").Value, .Type = CType(CInt(x.Attribute("Type").Value), Microsoft.Office.Core.MsoShapeType),
+                .Left = number("Left"), .Top = number("Top"), .Width = number("Width"), .Height = number("Height"), .Rotation = number("Rotation"), .ZOrderPosition = Count + 1}
+            item.PictureFormat.ColorType = CType(CInt(x.Attribute("ColorType").Value), Microsoft.Office.Core.MsoPictureColorType)
+            Items.Add(item)
+        End Sub
+    End Class
+
+    ''' <summary>A picture's color rendering and its crop.</summary>
+    Public Class PictureFormat
+        Public Property ColorType As Microsoft.Office.Core.MsoPictureColorType = Microsoft.Office.Core.MsoPictureColorType.msoPictureAutomatic
+        Public ReadOnly Property Crop As Crop
+
+        Friend Sub New(ByVal shape As Shape)
+            Crop = New Crop(shape)
+        End Sub
+    End Class
+
+    ''' <summary>A picture's crop: the picture's own size is the shape's until it is cropped.</summary>
+    Public Class Crop
+        Private ReadOnly pioShape As Shape
+        Private pioWidth As Single?
+        Private pioHeight As Single?
+
+        Friend Sub New(ByVal shape As Shape)
+            pioShape = shape
+        End Sub
+
+        Public Property PictureWidth As Single
+            Get
+                Return If(pioWidth, pioShape.Width)
+            End Get
+            Set(ByVal value As Single)
+                pioWidth = value
+            End Set
+        End Property
+
+        Public Property PictureHeight As Single
+            Get
+                Return If(pioHeight, pioShape.Height)
+            End Get
+            Set(ByVal value As Single)
+                pioHeight = value
+            End Set
+        End Property
     End Class
 
 End Namespace

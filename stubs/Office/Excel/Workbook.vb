@@ -378,6 +378,23 @@ Namespace Global.Microsoft.Office.Interop.Excel
         Public Property SplitRow As Integer
         Public Property SplitColumn As Integer
         Public Property FreezePanes As Boolean
+
+        ''' <summary>True when the window is split, not frozen, at a row or a column; True splits it at the active cell, False removes the split.</summary>
+        Public Property Split As Boolean
+            Get
+                Return Not FreezePanes AndAlso (SplitRow <> 0 OrElse SplitColumn <> 0)
+            End Get
+            Set(ByVal value As Boolean)
+                If value AndAlso SplitRow = 0 AndAlso SplitColumn = 0 Then
+                    SplitRow = ActiveCell.Row - 1
+                    SplitColumn = ActiveCell.Column - 1
+                ElseIf Not value Then
+                    SplitRow = 0
+                    SplitColumn = 0
+                    FreezePanes = False
+                End If
+            End Set
+        End Property
         Public Property DisplayFormulas As Boolean
         Public Property DisplayGridlines As Boolean = True
         Public Property DisplayHeadings As Boolean = True

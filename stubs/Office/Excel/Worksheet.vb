@@ -58,6 +58,14 @@ Namespace Global.Microsoft.Office.Interop.Excel
         Public ReadOnly Property ListObjects As New ListObjects()
         Private ReadOnly pioChartObjects As New ChartObjects()
         Private ReadOnly pioPivotTables As New PivotTables()
+        Private pioScenarios As Scenarios
+
+        ''' <summary>The sheet's scenarios, or one of them.</summary>
+        Public Function Scenarios(Optional ByVal Index As Object = Nothing) As Object
+            If pioScenarios Is Nothing Then pioScenarios = New Scenarios(CType(Me, Worksheet))
+            If Index Is Nothing OrElse TypeOf Index Is System.Reflection.Missing Then Return pioScenarios
+            Return pioScenarios(Index)
+        End Function
 
         ''' <summary>The sheet's embedded charts, or one of them.</summary>
         Public Function ChartObjects(Optional ByVal Index As Object = Nothing) As Object
@@ -212,6 +220,7 @@ Namespace Global.Microsoft.Office.Interop.Excel
             For Each item As ChartObject In pioChartObjects
                 element.Add(New XElement("ChartObject", New XAttribute("Name", item.Name), item.Chart.ToXml()))
             Next
+            element.Add(Shapes.ToXml())
             For Each pair As KeyValuePair(Of Long, Cell) In CellsByKey
                 Dim c As Cell = pair.Value
                 Dim x As New XElement("Cell", New XAttribute("Key", pair.Key), New XAttribute("NumberFormat", c.NumberFormat))
@@ -221,6 +230,10 @@ Namespace Global.Microsoft.Office.Interop.Excel
                 If c.Formula IsNot Nothing Then x.Add(New XAttribute("Formula", c.Formula))
                 If c.Note IsNot Nothing Then x.Add(New XAttribute("Note", c.Note))
                 element.Add(x)
+            Next
+            For Each item As Scenario In CType(Scenarios(), Scenarios)
+                element.Add(New XElement("Scenario", New XAttribute("Name", item.Name), New XAttribute("Comment", If(item.Comment, "")), New XAttribute("ChangingCells", item.ChangingCells.Address()),
+                                         CType(item.Values, Array).Cast(Of Object)().Select(Function(v) New XElement("Value", New XAttribute("Type", v.GetType().FullName), Convert.ToString(v, Globalization.CultureInfo.InvariantCulture)))))
             Next
             Return element
         End Function
@@ -232,12 +245,19 @@ Namespace Global.Microsoft.Office.Interop.Excel
                 item.Name = x.Attribute("Name").Value
                 item.Chart.FromXml(x.Element("Chart"))
             Next
+            For Each x As XElement In element.Elements("Shape")
+                Shapes.FromXml(x)
+            Next
             For Each x As XElement In element.Elements("Cell")
                 Dim c As New Cell With {.NumberFormat = x.Attribute("NumberFormat").Value, .Formula = x.Attribute("Formula")?.Value, .Note = x.Attribute("Note")?.Value}
                 If x.Attribute("Value") IsNot Nothing Then
                     c.Value = Convert.ChangeType(x.Attribute("Value").Value, Type.GetType(x.Attribute("Type").Value), Globalization.CultureInfo.InvariantCulture)
                 End If
                 CellsByKey(CLng(x.Attribute("Key").Value)) = c
+            Next
+            For Each x As XElement In element.Elements("Scenario")
+                CType(Scenarios(), Scenarios).Add(x.Attribute("Name").Value, x.Attribute("ChangingCells").Value,
+                                                  x.Elements("Value").Select(Function(v) Convert.ChangeType(v.Value, Type.GetType(v.Attribute("Type").Value), Globalization.CultureInfo.InvariantCulture)).ToArray(), x.Attribute("Comment").Value)
             Next
         End Sub
     End Class

@@ -195,7 +195,8 @@ Namespace Global.Microsoft.Office.Interop.Excel
         Private ReadOnly pioSheet As Worksheet
         Private ReadOnly pioParent As Scenarios
         Private pioCells As Range
-        Private pioValues As Object() = {}
+        ''' <summary>The values of the changing cells, in order.</summary>
+        Friend pioValues As Object() = {}
 
         Friend Sub New(ByVal sheet As Worksheet, ByVal parent As Scenarios)
             pioSheet = sheet
@@ -230,7 +231,11 @@ Namespace Global.Microsoft.Office.Interop.Excel
             If Values Is Nothing OrElse TypeOf Values Is System.Reflection.Missing Then
                 pioValues = cells.Select(Function(c) c.Value).ToArray()
             ElseIf TypeOf Values Is Array Then
-                pioValues = CType(Values, Array).Cast(Of Object)().ToArray()
+                Dim given As New List(Of Object)
+                For Each v As Object In CType(Values, Array)
+                    given.Add(v)
+                Next
+                pioValues = given.ToArray()
             Else
                 pioValues = {Values}
             End If

@@ -217,6 +217,10 @@ Namespace Global.Microsoft.Office.Interop.Excel
             For Each item As Name In pioNames
                 root.Add(New XElement("Name", New XAttribute("Name", item.Name), New XAttribute("RefersTo", If(item.RefersTo, ""))))
             Next
+            ' The theme: its twelve colours, then the major and minor fonts of each script.
+            Dim fonts = {Theme.ThemeFontScheme.MajorFont, Theme.ThemeFontScheme.MinorFont}.SelectMany(Function(f) f.Cast(Of Microsoft.Office.Core.ThemeFont)())
+            root.Add(New XElement("Theme", Theme.ThemeColorScheme.Cast(Of Microsoft.Office.Core.ThemeColor)().Select(Function(c) New XElement("Color", c.RGB)),
+                                  fonts.Select(Function(f) New XElement("Font", If(f.Name, "")))))
             root.Save(file)
             Saved = True
         End Sub
@@ -239,6 +243,17 @@ Namespace Global.Microsoft.Office.Interop.Excel
             For Each nameXml As XElement In root.Elements("Name")
                 book.Names.Add(nameXml.Attribute("Name").Value, nameXml.Attribute("RefersTo").Value)
             Next
+            If root.Element("Theme") IsNot Nothing Then
+                Dim colors = root.Element("Theme").Elements("Color").ToList()
+                For i As Integer = 0 To colors.Count - 1
+                    book.Theme.ThemeColorScheme.Colors(CType(i + 1, Microsoft.Office.Core.MsoThemeColorSchemeIndex)).RGB = CInt(colors(i).Value)
+                Next
+                Dim fonts = {book.Theme.ThemeFontScheme.MajorFont, book.Theme.ThemeFontScheme.MinorFont}.SelectMany(Function(f) f.Cast(Of Microsoft.Office.Core.ThemeFont)()).ToList()
+                Dim names = root.Element("Theme").Elements("Font").ToList()
+                For i As Integer = 0 To Math.Min(fonts.Count, names.Count) - 1
+                    fonts(i).Name = names(i).Value
+                Next
+            End If
             If book.Sheets.Count = 0 Then book.AddSheet("Feuil1")
             book.Saved = True
             Return book

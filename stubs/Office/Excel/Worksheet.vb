@@ -233,7 +233,7 @@ Namespace Global.Microsoft.Office.Interop.Excel
             Next
             For Each item As Scenario In CType(Scenarios(), Scenarios)
                 element.Add(New XElement("Scenario", New XAttribute("Name", item.Name), New XAttribute("Comment", If(item.Comment, "")), New XAttribute("ChangingCells", item.ChangingCells.Address()),
-                                         CType(item.Values, Array).Cast(Of Object)().Select(Function(v) New XElement("Value", New XAttribute("Type", v.GetType().FullName), Convert.ToString(v, Globalization.CultureInfo.InvariantCulture)))))
+                                         item.pioValues.Select(Function(v) New XElement("Value", New XAttribute("Type", v.GetType().FullName), Convert.ToString(v, Globalization.CultureInfo.InvariantCulture)))))
             Next
             Return element
         End Function

@@ -45,7 +45,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
         Public ReadOnly Property Name As String = "Microsoft Excel"
         Public Property Visible As Boolean
         Public Property ScreenUpdating As Boolean = True
-        Public Property DisplayAlerts As Boolean = True
         Public Property Interactive As Boolean = True
         ''' <summary>False while Excel is busy (a cell in edit mode, a dialog open).</summary>
         Public Property Ready As Boolean = True
@@ -55,12 +54,8 @@ Namespace Global.Microsoft.Office.Interop.Excel
         Public Property DisplayCommentIndicator As XlCommentDisplayMode = XlCommentDisplayMode.xlCommentIndicatorOnly
         Public Property MeasurementUnit As Integer
         Public Property ReferenceStyle As XlReferenceStyle = XlReferenceStyle.xlA1
-        Public Property CutCopyMode As Object = False
         Public Property StatusBar As Object = False
-        Public Property EnableEvents As Boolean = True
         Public Property TemplatesPath As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "Microsoft", "Templates") & Path.DirectorySeparatorChar
-        Public Property UserName As String = Environment.UserName
-        Public Property Calculation As Integer = -4105
         Public Property PivotTableSelection As Boolean
         Public ReadOnly Property AutoRecover As New AutoRecover()
         Public ReadOnly Property SpellingOptions As New SpellingOptions()
@@ -154,18 +149,10 @@ Namespace Global.Microsoft.Office.Interop.Excel
             End Get
         End Property
 
-        Public Sub AddCustomList(ByVal listArray As Object, Optional ByVal byRow As Object = Nothing)
-            pioCustomLists.Add(CType(listArray, IEnumerable).Cast(Of Object)().Select(Function(o) CStr(o)).ToArray())
-        End Sub
-
         ''' <summary>The number (1-based) of the custom list with these items, 0 when there is none.</summary>
         Public Function GetCustomListNum(ByVal listArray As Object) As Integer
             Dim items As String() = CType(listArray, IEnumerable).Cast(Of Object)().Select(Function(o) CStr(o)).ToArray()
             Return pioCustomLists.FindIndex(Function(l) l.SequenceEqual(items)) + 1
-        End Function
-
-        Public Function GetCustomListContents(ByVal listNum As Integer) As Object
-            Return pioCustomLists(listNum - 1)
         End Function
 
         Public Sub DeleteCustomList(ByVal listNum As Integer)
@@ -177,20 +164,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
         Public Function Run(ByVal macro As Object, ParamArray args As Object()) As Object
             Throw New COMException("The macro '" & CStr(macro) & "' cannot be run.")
         End Function
-
-        Public Function International(ByVal index As Object) As Object
-            Select Case CInt(index)
-                Case 5 ' xlListSeparator
-                    Return Globalization.CultureInfo.CurrentCulture.TextInfo.ListSeparator
-                Case 3 ' xlDecimalSeparator
-                    Return Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator
-                Case Else
-                    Return Nothing
-            End Select
-        End Function
-
-        Public Sub Calculate()
-        End Sub
 
 #Region " Commands (ICommandBarsOwner) "
         ''' <summary>Runs a ribbon command on the active workbook: save, close, clear the selection; a dialog command opens nothing here.</summary>
@@ -236,7 +209,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
                 pioProcess = Nothing
             End If
         End Sub
-
     End Class
 
     ''' <summary>Excel's application (the coclass): version from OFFICE_VERSION, 16.0 by default.</summary>
@@ -284,11 +256,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
     End Class
 
     Public Class SpellingOptions
-        Public Property IgnoreCaps As Boolean = True
-        Public Property IgnoreFileNames As Boolean = True
-        Public Property IgnoreMixedDigits As Boolean = True
-        Public Property SuggestMainOnly As Boolean
-        Public Property UserDict As String = "CUSTOM.DIC"
     End Class
 
     Public Class AddIn
@@ -325,8 +292,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
 
     Public Class Watch
         Public Property Source As Object
-        Public Sub Delete()
-        End Sub
     End Class
 
     Public Class Watches
@@ -367,6 +332,10 @@ Namespace Global.Microsoft.Office.Interop.Excel
                 Return Items(n - 1)
             End Get
         End Property
+
+        Friend Sub Remove(ByVal item As T)
+            Items.Remove(item)
+        End Sub
 
         Public Function ToList() As List(Of T)
             Return New List(Of T)(Items)

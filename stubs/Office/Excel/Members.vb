@@ -140,28 +140,12 @@ Namespace Global.Microsoft.Office.Interop.Excel
                 pioState.SetValue("Borders", value, a1, a2)
             End Set
         End Property
-        Public Property Font(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("Font", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("Font", value, a1, a2)
-            End Set
-        End Property
         Public Property Formula1(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
             Get
                 Return pioState.GetValue("Formula1", Nothing, a1, a2)
             End Get
             Set(ByVal value As Object)
                 pioState.SetValue("Formula1", value, a1, a2)
-            End Set
-        End Property
-        Public Property Interior(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("Interior", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("Interior", value, a1, a2)
             End Set
         End Property
         Public Property [Operator](Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
@@ -236,9 +220,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
                 pioState.SetValue("ShowTableStyleRowStripes", value, a1, a2)
             End Set
         End Property
-        Public Function Sort(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Return Nothing
-        End Function
     End Class
 
     Partial Public Class ModelTable
@@ -251,13 +232,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
                 pioState.SetValue("SourceWorkbookConnection", value, a1, a2)
             End Set
         End Property
-    End Class
-
-    Partial Public Class My
-        Private ReadOnly pioState As New StandInState()
-        Public Function Component(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Return Nothing
-        End Function
     End Class
 
     Partial Public Class PageSetup
@@ -566,63 +540,7 @@ Namespace Global.Microsoft.Office.Interop.Excel
 
     Partial Public Class Range
         Private ReadOnly pioState As New StandInState()
-        Public Property FormatConditions(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("FormatConditions", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("FormatConditions", value, a1, a2)
-            End Set
-        End Property
-        Public Property FormulaHidden(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("FormulaHidden", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("FormulaHidden", value, a1, a2)
-            End Set
-        End Property
-        Public Property HasArray(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("HasArray", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("HasArray", value, a1, a2)
-            End Set
-        End Property
-        Public Property Hidden(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("Hidden", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("Hidden", value, a1, a2)
-            End Set
-        End Property
-        Public Property MergeArea(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("MergeArea", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("MergeArea", value, a1, a2)
-            End Set
-        End Property
         ''' <summary>Rows and columns are at outline level 1 until they are grouped.</summary>
-        Public Property OutlineLevel(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("OutlineLevel", Function() 1, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("OutlineLevel", value, a1, a2)
-            End Set
-        End Property
-        Public Property PageBreak(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("PageBreak", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("PageBreak", value, a1, a2)
-            End Set
-        End Property
         Public Property Validation(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
             Get
                 Return pioState.GetValue("Validation", Nothing, a1, a2)
@@ -682,12 +600,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
                 pioState.SetValue("Locked", value, a1, a2)
             End Set
         End Property
-        Public Function ScaleHeight(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Return Nothing
-        End Function
-        Public Function ScaleWidth(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Return Nothing
-        End Function
         Public Property SoftEdge(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
             Get
                 Return pioState.GetValue("SoftEdge", Nothing, a1, a2)
@@ -767,26 +679,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
         End Property
     End Class
 
-    Partial Public Class SparklineGroup
-        Private ReadOnly pioState As New StandInState()
-        Public Property Points(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("Points", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("Points", value, a1, a2)
-            End Set
-        End Property
-        Public Property SeriesColor(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("SeriesColor", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("SeriesColor", value, a1, a2)
-            End Set
-        End Property
-    End Class
-
     Partial Public Class SpellingOptions
         Private ReadOnly pioState As New StandInState()
         Public Property DictLang(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
@@ -845,13 +737,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
                 pioState.SetValue("Type", value, a1, a2)
             End Set
         End Property
-    End Class
-
-    Partial Public Class Windows
-        Private ReadOnly pioState As New StandInState()
-        Public Function Forms(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Return Nothing
-        End Function
     End Class
 
     Partial Public Class Workbook

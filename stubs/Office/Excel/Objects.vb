@@ -68,7 +68,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
         Public Property Position As XlDataLabelPosition = XlDataLabelPosition.xlLabelPositionOutsideEnd
         Public Property ShowValue As Boolean = True
         Public Property ShowCategoryName As Boolean
-        Public Property ShowSeriesName As Boolean
         Public Property NumberFormat As String = "General"
 
         Public ReadOnly Property Top As Double
@@ -161,10 +160,28 @@ Namespace Global.Microsoft.Office.Interop.Excel
     End Class
 
     Public Class FormatCondition
+        Public Property Type As Object
+        Public ReadOnly Property Font As New Font()
+        Public ReadOnly Property Interior As New Interior()
     End Class
 
+    ''' <summary>The conditional formats of a range's first cell; Add gives one to every cell of the range.</summary>
     Public Class FormatConditions
         Inherits Collection(Of FormatCondition)
+
+        Private ReadOnly pioRange As Range
+
+        Friend Sub New(ByVal range As Range)
+            pioRange = range
+            Items.AddRange(range.Conditions())
+        End Sub
+
+        Public Function Add(ByVal Type As XlFormatConditionType, Optional ByVal [Operator] As Object = Nothing, Optional ByVal Formula1 As Object = Nothing, Optional ByVal Formula2 As Object = Nothing) As FormatCondition
+            Dim item As New FormatCondition With {.Type = Type, .Operator = [Operator], .Formula1 = Formula1}
+            pioRange.AddCondition(item)
+            Items.Add(item)
+            Return item
+        End Function
     End Class
 
     ''' <summary>A worksheet's scenarios (What-If analysis), or one of them.</summary>
@@ -185,10 +202,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
             Items.Add(item)
             Return item
         End Function
-
-        Friend Sub Remove(ByVal item As Scenario)
-            Items.Remove(item)
-        End Sub
     End Class
 
     Public Class Scenario
@@ -406,12 +419,7 @@ Namespace Global.Microsoft.Office.Interop.Excel
 
     Public Class FillFormat
         Public ReadOnly Property ForeColor As New ColorFormat()
-        Public ReadOnly Property BackColor As New ColorFormat()
         Public Property Visible As Microsoft.Office.Core.MsoTriState = Microsoft.Office.Core.MsoTriState.msoTrue
-
-        Public Sub Solid()
-            Visible = Microsoft.Office.Core.MsoTriState.msoTrue
-        End Sub
     End Class
 
     Public Class ColorFormat
@@ -420,6 +428,8 @@ Namespace Global.Microsoft.Office.Interop.Excel
 
     Public Class ListObject
         Public Property Name As String
+        ''' <summary>The table's sort: the fields it sorts on.</summary>
+        Public ReadOnly Property Sort As New Sort()
         Public Property TableStyle As Object = New TableStyle With {.Name = "TableStyleMedium2"}
         Public Property ShowTotals As Boolean
         Public Property Range As Range
@@ -428,9 +438,23 @@ Namespace Global.Microsoft.Office.Interop.Excel
                 Return If(Range Is Nothing, Nothing, Range.Offset(1, 0).Resize(CInt(Range.Rows.Count) - 1))
             End Get
         End Property
+    End Class
 
-        Public Sub Delete()
-        End Sub
+    Public Class Sort
+        Public ReadOnly Property SortFields As New SortFields()
+    End Class
+
+    Public Class SortFields
+        Inherits Collection(Of SortField)
+
+        Public Function Add(ByVal Key As Range, Optional ByVal SortOn As Object = Nothing, Optional ByVal Order As Object = Nothing, Optional ByVal CustomOrder As Object = Nothing, Optional ByVal DataOption As Object = Nothing) As SortField
+            Dim item As New SortField()
+            Items.Add(item)
+            Return item
+        End Function
+    End Class
+
+    Public Class SortField
     End Class
 
     Public Class ListObjects
@@ -453,9 +477,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
         Public Function Refresh(Optional ByVal BackgroundQuery As Object = Nothing) As Boolean
             Return True
         End Function
-
-        Public Sub Delete()
-        End Sub
     End Class
 
     Public Class QueryTable
@@ -497,6 +518,24 @@ Namespace Global.Microsoft.Office.Interop.Excel
         Public Property Type As XlSparkType = XlSparkType.xlSparkLine
         Public Property SourceData As String
         Public Property Location As Range
+        ''' <summary>The sparklines' colour (Excel's default dark blue).</summary>
+        Public ReadOnly Property SeriesColor As New FormatColor With {.Color = 9592887}
+        Public ReadOnly Property Points As New SparkPoints()
+    End Class
+
+    Public Class FormatColor
+        Public Property Color As Object = 0
+    End Class
+
+    ''' <summary>The marked points of a sparkline group: the markers and the low point.</summary>
+    Public Class SparkPoints
+        Public ReadOnly Property Markers As New SparkColor()
+        Public ReadOnly Property Lowpoint As New SparkColor()
+    End Class
+
+    Public Class SparkColor
+        Public Property Visible As Boolean
+        Public ReadOnly Property Color As New FormatColor()
     End Class
 
     Public Class SparklineGroups
@@ -509,23 +548,59 @@ Namespace Global.Microsoft.Office.Interop.Excel
         End Function
     End Class
 
+    ''' <summary>A custom view: the active window's zoom, and each sheet's page orientation and centring (print settings) and hidden rows and columns (row and column settings), as they were when it was added.</summary>
     Public Class CustomView
         Public Property Name As String
         Public Property PrintSettings As Boolean = True
         Public Property RowColSettings As Boolean = True
+        Private ReadOnly pioRestore As New List(Of Action)
 
-        Public Sub Show()
+        Friend Sub Capture(ByVal book As Workbook)
+            Dim window As Window = book.Windows(1)
+            Dim zoom As Object = window.Zoom
+            pioRestore.Add(Sub() window.Zoom = zoom)
+            For Each s As Worksheet In book.Worksheets
+                Dim sheet As Worksheet = s
+                If PrintSettings Then
+                    Dim orientation As XlPageOrientation = sheet.PageSetup.Orientation
+                    Dim centred As Object = sheet.PageSetup.CenterHorizontally
+                    pioRestore.Add(Sub()
+                                       sheet.PageSetup.Orientation = orientation
+                                       sheet.PageSetup.CenterHorizontally = centred
+                                   End Sub)
+                End If
+                If RowColSettings Then
+                    Dim lines As New Dictionary(Of String, Object)(sheet.LineFormats)
+                    pioRestore.Add(Sub()
+                                       sheet.LineFormats.Clear()
+                                       For Each pair As KeyValuePair(Of String, Object) In lines
+                                           sheet.LineFormats(pair.Key) = pair.Value
+                                       Next
+                                   End Sub)
+                End If
+            Next
         End Sub
 
-        Public Sub Delete()
+        ''' <summary>Puts back what the view holds.</summary>
+        Public Sub Show()
+            pioRestore.ForEach(Sub(restore) restore())
         End Sub
     End Class
 
     Public Class CustomViews
         Inherits Collection(Of CustomView)
 
+        Private ReadOnly pioBook As Workbook
+
+        Friend Sub New(ByVal book As Workbook)
+            pioBook = book
+        End Sub
+
         Public Function Add(ByVal ViewName As String, Optional ByVal PrintSettings As Object = Nothing, Optional ByVal RowColSettings As Object = Nothing) As CustomView
             Dim item As New CustomView With {.Name = ViewName}
+            If PrintSettings IsNot Nothing AndAlso Not TypeOf PrintSettings Is System.Reflection.Missing Then item.PrintSettings = CBool(PrintSettings)
+            If RowColSettings IsNot Nothing AndAlso Not TypeOf RowColSettings Is System.Reflection.Missing Then item.RowColSettings = CBool(RowColSettings)
+            item.Capture(pioBook)
             Items.Add(item)
             Return item
         End Function
@@ -534,9 +609,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
     Public Class CustomProperty
         Public Property Name As String
         Public Property Value As Object
-
-        Public Sub Delete()
-        End Sub
     End Class
 
     Public Class CustomProperties
@@ -572,10 +644,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
             Items.Add(item)
             Return item
         End Function
-
-        Friend Sub Remove(ByVal item As ChartObject)
-            Items.Remove(item)
-        End Sub
     End Class
 
     Public Class PivotTables

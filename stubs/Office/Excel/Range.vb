@@ -64,18 +64,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
             End Get
         End Property
 
-        Public ReadOnly Property EntireRow As Range
-            Get
-                Return New Range(pioSheet, Row, 1, LastRow, _Worksheet.MaxColumns)
-            End Get
-        End Property
-
-        Public ReadOnly Property EntireColumn As Range
-            Get
-                Return New Range(pioSheet, 1, Column, _Worksheet.MaxRows, LastColumn)
-            End Get
-        End Property
-
         ''' <summary>A cell relative to the range's top left cell (1-based), or the n-th cell.</summary>
         Default Public Overridable ReadOnly Property Item(ByVal RowIndex As Object, Optional ByVal ColumnIndex As Object = Nothing) As Range
             Get
@@ -224,15 +212,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
             End Set
         End Property
 
-        Public Property FormulaR1C1 As Object
-            Get
-                Return Formula
-            End Get
-            Set(ByVal v As Object)
-                Formula = v
-            End Set
-        End Property
-
         Public ReadOnly Property HasFormula As Object
             Get
                 Return AllCells().All(Function(x) pioSheet.GetCell(x.Row, x.Column, False)?.Formula IsNot Nothing)
@@ -291,22 +270,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
             End Set
         End Property
 
-        Public Sub Merge(Optional ByVal Across As Object = Nothing)
-            MergeCells = True
-        End Sub
-
-        Public Sub UnMerge()
-            MergeCells = False
-        End Sub
-
-        Public Function ClearContents() As Object
-            ForEachCell(Sub(x)
-                            x.Value = Nothing
-                            x.Formula = Nothing
-                        End Sub)
-            Return True
-        End Function
-
         Public Function Clear() As Object
             ForEachCell(Sub(x)
                             x.Value = Nothing
@@ -333,12 +296,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
             End Get
         End Property
 
-        Public Function AddComment(Optional ByVal Text As Object = Nothing) As Comment
-            If First(False)?.Note IsNot Nothing Then Throw New COMException("The cell already has a comment.")
-            NoteText(If(Text, ""))
-            Return Comment
-        End Function
-
         Public Sub ClearComments()
             ForEachCell(Sub(x) x.Note = Nothing)
         End Sub
@@ -364,12 +321,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
             End Get
         End Property
 
-        Public ReadOnly Property AddressLocal(Optional ByVal RowAbsolute As Object = Nothing, Optional ByVal ColumnAbsolute As Object = Nothing) As String
-            Get
-                Return Address(RowAbsolute, ColumnAbsolute)
-            End Get
-        End Property
-
         Friend Function Reference() As String
             Return "='" & pioSheet.Name & "'!" & Address()
         End Function
@@ -382,18 +333,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
             Set(ByVal v As Object)
                 For c As Integer = Column To LastColumn
                     pioSheet.ColumnWidths(c) = CDbl(v)
-                Next
-            End Set
-        End Property
-
-        ''' <summary>The height of the range's rows (the sheet keeps each row's), Null when they differ.</summary>
-        Public Property RowHeight As Object
-            Get
-                Return Same(Enumerable.Range(Row, LastRow - Row + 1).Select(Function(r) pioSheet.RowHeight(r)))
-            End Get
-            Set(ByVal v As Object)
-                For r As Integer = Row To LastRow
-                    pioSheet.RowHeights(r) = CDbl(v)
                 Next
             End Set
         End Property
@@ -431,15 +370,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
             End Get
             Set(ByVal v As Object)
                 SetFormat("Orientation", v)
-            End Set
-        End Property
-
-        Public Property IndentLevel As Object
-            Get
-                Return GetFormat("IndentLevel", 0)
-            End Get
-            Set(ByVal v As Object)
-                SetFormat("IndentLevel", v)
             End Set
         End Property
 
@@ -482,6 +412,99 @@ Namespace Global.Microsoft.Office.Interop.Excel
                 Return New Font(Me)
             End Get
         End Property
+
+        Public Property FormulaHidden As Object
+            Get
+                Return GetFormat("FormulaHidden", False)
+            End Get
+            Set(ByVal v As Object)
+                SetFormat("FormulaHidden", v)
+            End Set
+        End Property
+
+        Public Property HasArray As Object
+            Get
+                Return GetFormat("HasArray", False)
+            End Get
+            Set(ByVal v As Object)
+                SetFormat("HasArray", v)
+            End Set
+        End Property
+
+        ''' <summary>Whether the range's rows are hidden (its columns' for whole columns), Null when they differ.</summary>
+        Public Property Hidden As Object
+            Get
+                Return Same(Lines().Select(Function(key) pioSheet.LineFormat(key, "Hidden", False)))
+            End Get
+            Set(ByVal v As Object)
+                For Each key As String In Lines()
+                    pioSheet.LineFormats(key & "Hidden") = CBool(v)
+                Next
+            End Set
+        End Property
+
+        Public Property OutlineLevel As Object
+            Get
+                Return Same(Lines().Select(Function(key) pioSheet.LineFormat(key, "OutlineLevel", 1)))
+            End Get
+            Set(ByVal v As Object)
+                For Each key As String In Lines()
+                    pioSheet.LineFormats(key & "OutlineLevel") = CInt(v)
+                Next
+            End Set
+        End Property
+
+        Public Property PageBreak As Object
+            Get
+                Return Same(Lines().Select(Function(key) pioSheet.LineFormat(key, "PageBreak", XlPageBreak.xlPageBreakNone)))
+            End Get
+            Set(ByVal v As Object)
+                For Each key As String In Lines()
+                    pioSheet.LineFormats(key & "PageBreak") = v
+                Next
+            End Set
+        End Property
+
+        ''' <summary>The keys of the range's rows ("R5.") or, for whole columns, of its columns ("C2.").</summary>
+        Private Function Lines() As IEnumerable(Of String)
+            If Row = 1 AndAlso LastRow = _Worksheet.MaxRows AndAlso Not (Column = 1 AndAlso LastColumn = _Worksheet.MaxColumns) Then
+                Return Enumerable.Range(Column, LastColumn - Column + 1).Select(Function(c) "C" & c & ".")
+            End If
+            Return Enumerable.Range(Row, LastRow - Row + 1).Select(Function(r) "R" & r & ".")
+        End Function
+
+        ''' <summary>The merged area around the first cell: the block of merged cells that holds it, else the cell.</summary>
+        Public ReadOnly Property MergeArea As Range
+            Get
+                Dim merged As Func(Of Integer, Integer, Boolean) = Function(r, c) r >= 1 AndAlso c >= 1 AndAlso If(pioSheet.GetCell(r, c, False)?.Merged, False)
+                If Not merged(Row, Column) Then Return CellAt(Row, Column)
+                Dim r1 As Integer = Row, r2 As Integer = Row, c1 As Integer = Column, c2 As Integer = Column
+                While merged(r1 - 1, Column) : r1 -= 1 : End While
+                While merged(r2 + 1, Column) : r2 += 1 : End While
+                While merged(Row, c1 - 1) : c1 -= 1 : End While
+                While merged(Row, c2 + 1) : c2 += 1 : End While
+                Return New Range(pioSheet, r1, c1, r2, c2)
+            End Get
+        End Property
+
+        Public ReadOnly Property FormatConditions As FormatConditions
+            Get
+                Return New FormatConditions(Me)
+            End Get
+        End Property
+
+        Friend Function Conditions() As List(Of FormatCondition)
+            Dim kept As Object = Nothing
+            If First(False) Is Nothing OrElse Not First(False).Formats.TryGetValue("FormatConditions", kept) Then Return New List(Of FormatCondition)
+            Return CType(kept, List(Of FormatCondition))
+        End Function
+
+        Friend Sub AddCondition(ByVal item As FormatCondition)
+            ForEachCell(Sub(x)
+                            If Not x.Formats.ContainsKey("FormatConditions") Then x.Formats("FormatConditions") = New List(Of FormatCondition)
+                            CType(x.Formats("FormatConditions"), List(Of FormatCondition)).Add(item)
+                        End Sub)
+        End Sub
 
         Public ReadOnly Property Borders As Borders
             Get
@@ -575,7 +598,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
                 Return Enumerable.Range(1, Math.Min(Count, 100000)).Select(Function(i) Item(i)).GetEnumerator()
             End Function
         End Class
-
     End Class
 
     ''' <summary>Formats under one prefix (Font., Interior.) of a range's cells, or of an object of its own (a chart's font).</summary>
@@ -721,6 +743,10 @@ Namespace Global.Microsoft.Office.Interop.Excel
 
     Public Class Interior
         Inherits CellFormats
+
+        Public Sub New()
+            MyBase.New(Nothing, "Interior.")
+        End Sub
 
         Friend Sub New(ByVal range As Range)
             MyBase.New(range, "Interior.")

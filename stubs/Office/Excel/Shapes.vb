@@ -21,16 +21,24 @@ Namespace Global.Microsoft.Office.Interop.Excel
             PictureFormat = New PictureFormat(Me)
         End Sub
 
+        Friend Parent As Shapes
+
         Public Sub Delete()
+            Parent.Remove(Me)
+        End Sub
+
+        ''' <summary>Scales the height by the factor, from the picture's own size or from the shape's.</summary>
+        Public Sub ScaleHeight(ByVal Factor As Single, ByVal RelativeToOriginalSize As Microsoft.Office.Core.MsoTriState, Optional ByVal Scale As Object = Nothing)
+            Height = Factor * If(RelativeToOriginalSize = Microsoft.Office.Core.MsoTriState.msoTrue, PictureFormat.Crop.PictureHeight, Height)
+        End Sub
+
+        Public Sub ScaleWidth(ByVal Factor As Single, ByVal RelativeToOriginalSize As Microsoft.Office.Core.MsoTriState, Optional ByVal Scale As Object = Nothing)
+            Width = Factor * If(RelativeToOriginalSize = Microsoft.Office.Core.MsoTriState.msoTrue, PictureFormat.Crop.PictureWidth, Width)
         End Sub
     End Class
 
     Public Class Shapes
         Inherits Collection(Of Shape)
-
-        Friend Sub Add(ByVal item As Shape)
-            Items.Add(item)
-        End Sub
 
         ''' <summary>The shapes as the workbook's file keeps them.</summary>
         Friend Iterator Function ToXml() As IEnumerable(Of XElement)
@@ -43,7 +51,7 @@ Namespace Global.Microsoft.Office.Interop.Excel
         Friend Sub FromXml(ByVal x As XElement)
             Dim number As Func(Of String, Single) = Function(name) Single.Parse(x.Attribute(name).Value, Globalization.CultureInfo.InvariantCulture)
             Dim item As New Shape With {.Name = x.Attribute("Name").Value, .Type = CType(CInt(x.Attribute("Type").Value), Microsoft.Office.Core.MsoShapeType),
-                .Left = number("Left"), .Top = number("Top"), .Width = number("Width"), .Height = number("Height"), .Rotation = number("Rotation"), .ZOrderPosition = Count + 1}
+                .Left = number("Left"), .Top = number("Top"), .Width = number("Width"), .Height = number("Height"), .Rotation = number("Rotation"), .ZOrderPosition = Count + 1, .Parent = Me}
             item.PictureFormat.ColorType = CType(CInt(x.Attribute("ColorType").Value), Microsoft.Office.Core.MsoPictureColorType)
             Items.Add(item)
         End Sub

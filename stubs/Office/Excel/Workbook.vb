@@ -120,10 +120,16 @@ Namespace Global.Microsoft.Office.Interop.Excel
         Public Property ReadOnlyRecommended As Boolean
         Public Property HasPassword As Boolean
         Public Property MultiUserEditing As Boolean
-        Public Property KeepChangeHistory As Boolean
         Public ReadOnly Property Theme As New Microsoft.Office.Core.OfficeTheme()
         Public Property FileFormat As XlFileFormat = XlFileFormat.xlOpenXMLWorkbook
-        Public ReadOnly Property CustomViews As New CustomViews()
+        Private pioCustomViews As CustomViews
+
+        Public ReadOnly Property CustomViews As CustomViews
+            Get
+                If pioCustomViews Is Nothing Then pioCustomViews = New CustomViews(CType(Me, Workbook))
+                Return pioCustomViews
+            End Get
+        End Property
         Public ReadOnly Property BuiltinDocumentProperties As New Microsoft.Office.Core.DocumentProperties(True)
         Public ReadOnly Property CustomDocumentProperties As New Microsoft.Office.Core.DocumentProperties()
 
@@ -184,19 +190,12 @@ Namespace Global.Microsoft.Office.Interop.Excel
             pioName = IO.Path.GetFileName(full)
         End Sub
 
-        Public Sub SaveCopyAs(ByVal Filename As Object)
-            Write(IO.Path.GetFullPath(CStr(Filename)))
-        End Sub
-
         ''' <summary>Closes the workbook, saving it first when SaveChanges is True.</summary>
         Public Sub Close(Optional ByVal SaveChanges As Object = Nothing, Optional ByVal Filename As Object = Nothing, Optional ByVal RouteWorkbook As Object = Nothing)
             If SaveChanges IsNot Nothing AndAlso Not TypeOf SaveChanges Is System.Reflection.Missing AndAlso CBool(SaveChanges) Then
                 If Filename IsNot Nothing AndAlso Not TypeOf Filename Is System.Reflection.Missing Then SaveAs(Filename) Else Save()
             End If
             pioApplication.Workbooks.Remove(CType(Me, Workbook))
-        End Sub
-
-        Public Sub Protect(Optional ByVal Password As Object = Nothing, Optional ByVal Structure_ As Object = Nothing, Optional ByVal Windows As Object = Nothing)
         End Sub
 
         ''' <summary>Applies a theme file's colours and fonts to the workbook.</summary>
@@ -323,9 +322,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
         Friend Function IndexOf(ByVal sheet As Worksheet) As Integer
             Return Items.IndexOf(sheet) + 1
         End Function
-
-        Public Sub [Select](Optional ByVal Replace As Object = Nothing)
-        End Sub
     End Class
 
     Public Class Name
@@ -411,8 +407,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
             End Set
         End Property
         Public Property DisplayFormulas As Boolean
-        Public Property DisplayGridlines As Boolean = True
-        Public Property DisplayHeadings As Boolean = True
         Public Property View As XlWindowView = XlWindowView.xlNormalView
         Public Property Visible As Boolean = True
         Friend pioActiveCell As Range
@@ -447,12 +441,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
             Get
                 If pioSelection Is Nothing OrElse (TypeOf pioSelection Is Range AndAlso CType(pioSelection, Range).Worksheet IsNot pioBook.ActiveSheet) Then Return ActiveCell
                 Return pioSelection
-            End Get
-        End Property
-
-        Public ReadOnly Property RangeSelection As Range
-            Get
-                Return If(TryCast(Selection, Range), ActiveCell)
             End Get
         End Property
 

@@ -35,21 +35,21 @@ Namespace Global.Microsoft.Office.Interop.Excel
         Public Property Name As String
         Public Property Visible As XlSheetVisibility = XlSheetVisibility.xlSheetVisible
         Public Property ProtectContents As Boolean
-        Public Property AutoFilterMode As Boolean
-        Public Property EnableSelection As Integer
         Public Property StandardWidth As Double = 8.43
-        ''' <summary>The widths and heights set on columns and rows; the others have the standard ones.</summary>
+        ''' <summary>The widths set on columns; the others have the standard one.</summary>
         Friend ReadOnly ColumnWidths As New Dictionary(Of Integer, Double)
-        Friend ReadOnly RowHeights As New Dictionary(Of Integer, Double)
+
+        ''' <summary>What is set on whole rows ("R5.Hidden") and columns ("C2.Hidden").</summary>
+        Friend ReadOnly LineFormats As New Dictionary(Of String, Object)
+
+        Friend Function LineFormat(ByVal key As String, ByVal name As String, ByVal byDefault As Object) As Object
+            Dim v As Object = Nothing
+            Return If(LineFormats.TryGetValue(key & name, v), v, byDefault)
+        End Function
 
         Friend Function ColumnWidth(ByVal c As Integer) As Object
             Dim width As Double
             Return If(ColumnWidths.TryGetValue(c, width), width, StandardWidth)
-        End Function
-
-        Friend Function RowHeight(ByVal r As Integer) As Object
-            Dim height As Double
-            Return If(RowHeights.TryGetValue(r, height), height, 15.0)
         End Function
         Public ReadOnly Property Shapes As New Shapes()
         Public ReadOnly Property Comments As New Comments(Me)
@@ -120,15 +120,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
         Public ReadOnly Property Columns As Range
             Get
                 Return Cells
-            End Get
-        End Property
-
-        ''' <summary>The smallest rectangle holding every cell that has a value, formula or note.</summary>
-        Public ReadOnly Property UsedRange As Range
-            Get
-                Dim used As List(Of Long) = CellsByKey.Where(Function(c) c.Value.Value IsNot Nothing OrElse c.Value.Formula IsNot Nothing OrElse c.Value.Note IsNot Nothing).Select(Function(c) c.Key).ToList()
-                If used.Count = 0 Then Return Range("A1")
-                Return New Range(CType(Me, Worksheet), CInt(used.Min(Function(k) k \ MaxColumns)), CInt(used.Min(Function(k) k Mod MaxColumns)), CInt(used.Max(Function(k) k \ MaxColumns)), CInt(used.Max(Function(k) k Mod MaxColumns)))
             End Get
         End Property
 
@@ -204,17 +195,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
             If TypeOf After Is Worksheet Then pioBook.Sheets.Move(CType(Me, Worksheet), CType(After, Worksheet).Index)
         End Sub
 
-        Public Sub Protect(Optional ByVal Password As Object = Nothing, Optional ByVal DrawingObjects As Object = Nothing, Optional ByVal Contents As Object = Nothing, Optional ByVal Scenarios As Object = Nothing, Optional ByVal UserInterfaceOnly As Object = Nothing, Optional ByVal AllowFormattingCells As Object = Nothing)
-            ProtectContents = True
-        End Sub
-
-        Public Sub Unprotect(Optional ByVal Password As Object = Nothing)
-            ProtectContents = False
-        End Sub
-
-        Public Sub Calculate()
-        End Sub
-
         Friend Function ToXml() As XElement
             Dim element As New XElement("Worksheet", New XAttribute("Name", Name), New XAttribute("Visible", CInt(Visible)))
             For Each item As ChartObject In pioChartObjects
@@ -284,8 +264,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
         Public Property LeftHeader As String = ""
         Public Property RightFooter As String = ""
         Public Property Zoom As Object = 100
-        Public Property FitToPagesWide As Object = 1
-        Public Property FitToPagesTall As Object = 1
     End Class
 
     Public Class Comment
@@ -296,7 +274,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
         End Sub
 
         Public Property Visible As Boolean
-        Public Property Author As String = Environment.UserName
 
         Public ReadOnly Property Parent As Range
             Get

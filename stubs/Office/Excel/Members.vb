@@ -16,9 +16,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
 
     Partial Public Class Chart
         Private ReadOnly pioState As New StandInState()
-        Public Function ApplyChartTemplate(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Return Nothing
-        End Function
         Public Property ChartGroups(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
             Get
                 Return pioState.GetValue("ChartGroups", Nothing, a1, a2)
@@ -631,18 +628,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
             End Get
             Set(ByVal value As Object)
                 pioState.SetValue("TopLeftCell", value, a1, a2)
-            End Set
-        End Property
-    End Class
-
-    Partial Public Class Shapes
-        Private ReadOnly pioState As New StandInState()
-        Public Property AddChart(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("AddChart", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("AddChart", value, a1, a2)
             End Set
         End Property
     End Class

@@ -678,8 +678,14 @@ Namespace Global.Microsoft.Office.Interop.Excel
             Return pioSeries(Index)
         End Function
 
+        ''' <summary>Gives the chart the type, style, title, legend and series of a chart template (a chart as the workbook's file keeps it).</summary>
+        Public Sub ApplyChartTemplate(ByVal Filename As String)
+            pioSeries.Clear()
+            FromXml(XElement.Load(Filename))
+        End Sub
+
         Friend Function ToXml() As XElement
-            Dim x As New XElement("Chart", New XAttribute("ChartType", CInt(ChartType)), New XAttribute("HasTitle", HasTitle), New XAttribute("Title", If(ChartTitle.Text, "")), New XAttribute("HasLegend", HasLegend))
+            Dim x As New XElement("Chart", New XAttribute("ChartType", CInt(ChartType)), New XAttribute("ChartStyle", ChartStyle), New XAttribute("HasTitle", HasTitle), New XAttribute("Title", If(ChartTitle.Text, "")), New XAttribute("HasLegend", HasLegend))
             For Each item As Series In pioSeries
                 x.Add(New XElement("Series", New XAttribute("Name", If(item.Name, "")), New XAttribute("Formula", If(item.Formula, ""))))
             Next
@@ -688,6 +694,7 @@ Namespace Global.Microsoft.Office.Interop.Excel
 
         Friend Sub FromXml(ByVal x As XElement)
             ChartType = CType(CInt(x.Attribute("ChartType").Value), XlChartType)
+            If x.Attribute("ChartStyle") IsNot Nothing Then ChartStyle = CInt(x.Attribute("ChartStyle").Value)
             HasTitle = CBool(x.Attribute("HasTitle").Value)
             ChartTitle.Text = x.Attribute("Title").Value
             HasLegend = CBool(x.Attribute("HasLegend").Value)
@@ -777,6 +784,10 @@ Namespace Global.Microsoft.Office.Interop.Excel
 
     Public Class SeriesCollection
         Inherits Collection(Of Series)
+
+        Friend Sub Clear()
+            Items.Clear()
+        End Sub
 
         Public Function NewSeries() As Series
             Dim item As New Series With {.Name = "Série" & (Count + 1)}

@@ -22,6 +22,8 @@ Namespace Global.Microsoft.Office.Interop.Excel
         End Sub
 
         Friend Parent As Shapes
+        ''' <summary>The chart of a chart shape.</summary>
+        Public Property Chart As Chart
 
         Public Sub Delete()
             Parent.Remove(Me)
@@ -39,6 +41,15 @@ Namespace Global.Microsoft.Office.Interop.Excel
 
     Public Class Shapes
         Inherits Collection(Of Shape)
+
+        ''' <summary>A new embedded chart, as a shape.</summary>
+        Public Function AddChart(Optional ByVal XlChartType As Object = Nothing, Optional ByVal Left As Object = Nothing, Optional ByVal Top As Object = Nothing, Optional ByVal Width As Object = Nothing, Optional ByVal Height As Object = Nothing) As Shape
+            Dim item As New Shape With {.Name = "Chart " & (Count + 1), .Type = Microsoft.Office.Core.MsoShapeType.msoChart, .Parent = Me, .ZOrderPosition = Count + 1}
+            item.Chart = New Chart()
+            If XlChartType IsNot Nothing AndAlso Not TypeOf XlChartType Is System.Reflection.Missing Then item.Chart.ChartType = CType(CInt(XlChartType), XlChartType)
+            Items.Add(item)
+            Return item
+        End Function
 
         ''' <summary>The shapes as the workbook's file keeps them.</summary>
         Friend Iterator Function ToXml() As IEnumerable(Of XElement)

@@ -66,7 +66,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
 
         ''' <summary>Outside the end of a column by default, as Excel places a clustered column's labels.</summary>
         Public Property Position As XlDataLabelPosition = XlDataLabelPosition.xlLabelPositionOutsideEnd
-        Public Property ShowValue As Boolean = True
         Public Property ShowCategoryName As Boolean
         Public Property NumberFormat As String = "General"
 
@@ -132,15 +131,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
             End Get
             Set(ByVal v As Object)
                 pioPoints.ForEach(Sub(p) p.DataLabel.ShowCategoryName = CBool(v))
-            End Set
-        End Property
-
-        Public Property ShowValue As Object
-            Get
-                Return Common(Function(l) l.ShowValue)
-            End Get
-            Set(ByVal v As Object)
-                pioPoints.ForEach(Sub(p) p.DataLabel.ShowValue = CBool(v))
             End Set
         End Property
 

@@ -117,7 +117,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
         End Property
 
         Public Property Saved As Boolean = True
-        Public Property ReadOnlyRecommended As Boolean
         Public Property HasPassword As Boolean
         Public Property MultiUserEditing As Boolean
         Public ReadOnly Property Theme As New Microsoft.Office.Core.OfficeTheme()
@@ -312,11 +311,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
             Items.Remove(sheet)
             If Active Is sheet Then Active = Items.FirstOrDefault()
             pioParent.Saved = False
-        End Sub
-
-        Friend Sub Move(ByVal sheet As Worksheet, ByVal position As Integer)
-            Items.Remove(sheet)
-            Items.Insert(Math.Max(0, Math.Min(position, Items.Count)), sheet)
         End Sub
 
         Friend Function IndexOf(ByVal sheet As Worksheet) As Integer

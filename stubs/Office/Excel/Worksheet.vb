@@ -190,11 +190,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
             pioBook.Sheets.Delete(CType(Me, Worksheet))
         End Sub
 
-        Public Sub Move(Optional ByVal Before As Object = Nothing, Optional ByVal After As Object = Nothing)
-            If TypeOf Before Is Worksheet Then pioBook.Sheets.Move(CType(Me, Worksheet), CType(Before, Worksheet).Index - 1)
-            If TypeOf After Is Worksheet Then pioBook.Sheets.Move(CType(Me, Worksheet), CType(After, Worksheet).Index)
-        End Sub
-
         Friend Function ToXml() As XElement
             Dim element As New XElement("Worksheet", New XAttribute("Name", Name), New XAttribute("Visible", CInt(Visible)))
             For Each item As ChartObject In pioChartObjects
@@ -323,15 +318,13 @@ Namespace Global.Microsoft.Office.Interop.Excel
 
     Public Class Hyperlink
         Public Property Address As String
-        Public Property SubAddress As String
-        Public Property TextToDisplay As String
     End Class
 
     Public Class Hyperlinks
         Inherits Collection(Of Hyperlink)
 
         Public Function Add(ByVal Anchor As Object, ByVal Address As String, Optional ByVal SubAddress As Object = Nothing, Optional ByVal ScreenTip As Object = Nothing, Optional ByVal TextToDisplay As Object = Nothing) As Hyperlink
-            Dim item As New Hyperlink With {.Address = Address, .SubAddress = CStr(SubAddress), .TextToDisplay = CStr(TextToDisplay)}
+            Dim item As New Hyperlink With {.Address = Address}
             Items.Add(item)
             Return item
         End Function

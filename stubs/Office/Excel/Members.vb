@@ -1,5 +1,5 @@
 ' Stand-in for Excel's object model (Microsoft.Office.Interop.Excel): the further members the parts
-' reach, as plain state: a property keeps what is set (per arguments), a method does nothing.
+' reach, as plain state: a property keeps what is set (per arguments).
 Namespace Global.Microsoft.Office.Interop.Excel
 
     Partial Public Class Axis
@@ -14,59 +14,8 @@ Namespace Global.Microsoft.Office.Interop.Excel
         End Property
     End Class
 
-    Partial Public Class Border
-        Private ReadOnly pioState As New StandInState()
-        Public Property Color(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("Color", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("Color", value, a1, a2)
-            End Set
-        End Property
-        Public Property LineStyle(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("LineStyle", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("LineStyle", value, a1, a2)
-            End Set
-        End Property
-        Public Property TintAndShade(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("TintAndShade", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("TintAndShade", value, a1, a2)
-            End Set
-        End Property
-        Public Property Weight(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("Weight", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("Weight", value, a1, a2)
-            End Set
-        End Property
-    End Class
-
-    Partial Public Class Borders
-        Private ReadOnly pioState As New StandInState()
-        Default Public Property Item(ByVal index As Object, Optional ByVal a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("Item", Function() New Border(), index, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("Item", value, index, a2)
-            End Set
-        End Property
-    End Class
-
     Partial Public Class Chart
         Private ReadOnly pioState As New StandInState()
-        Public Function ApplyChartTemplate(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Return Nothing
-        End Function
         Public Property ChartGroups(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
             Get
                 Return pioState.GetValue("ChartGroups", Nothing, a1, a2)
@@ -150,45 +99,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
         End Function
     End Class
 
-    Partial Public Class DataLabels
-        Private ReadOnly pioState As New StandInState()
-        Public Function Delete(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Return Nothing
-        End Function
-        Public Property Item(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("Item", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("Item", value, a1, a2)
-            End Set
-        End Property
-        Public Property NumberFormat(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("NumberFormat", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("NumberFormat", value, a1, a2)
-            End Set
-        End Property
-        Public Property Position(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("Position", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("Position", value, a1, a2)
-            End Set
-        End Property
-        Public Property ShowCategoryName(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("ShowCategoryName", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("ShowCategoryName", value, a1, a2)
-            End Set
-        End Property
-    End Class
-
     Partial Public Class Filter
         Private ReadOnly pioState As New StandInState()
         Public Property Criteria1(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
@@ -217,42 +127,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
         End Property
     End Class
 
-    Partial Public Class Font
-        Private ReadOnly pioState As New StandInState()
-        Public Property FontStyle(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("FontStyle", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("FontStyle", value, a1, a2)
-            End Set
-        End Property
-        Public Property Strikethrough(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("Strikethrough", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("Strikethrough", value, a1, a2)
-            End Set
-        End Property
-        Public Property Subscript(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("Subscript", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("Subscript", value, a1, a2)
-            End Set
-        End Property
-        Public Property Superscript(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("Superscript", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("Superscript", value, a1, a2)
-            End Set
-        End Property
-    End Class
-
     Partial Public Class FormatCondition
         Private ReadOnly pioState As New StandInState()
         Public Property Borders(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
@@ -263,28 +137,12 @@ Namespace Global.Microsoft.Office.Interop.Excel
                 pioState.SetValue("Borders", value, a1, a2)
             End Set
         End Property
-        Public Property Font(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("Font", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("Font", value, a1, a2)
-            End Set
-        End Property
         Public Property Formula1(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
             Get
                 Return pioState.GetValue("Formula1", Nothing, a1, a2)
             End Get
             Set(ByVal value As Object)
                 pioState.SetValue("Formula1", value, a1, a2)
-            End Set
-        End Property
-        Public Property Interior(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("Interior", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("Interior", value, a1, a2)
             End Set
         End Property
         Public Property [Operator](Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
@@ -305,18 +163,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
             End Get
             Set(ByVal value As Object)
                 pioState.SetValue("ScreenTip", value, a1, a2)
-            End Set
-        End Property
-    End Class
-
-    Partial Public Class Interior
-        Private ReadOnly pioState As New StandInState()
-        Public Property PatternColorIndex(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("PatternColorIndex", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("PatternColorIndex", value, a1, a2)
             End Set
         End Property
     End Class
@@ -371,9 +217,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
                 pioState.SetValue("ShowTableStyleRowStripes", value, a1, a2)
             End Set
         End Property
-        Public Function Sort(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Return Nothing
-        End Function
     End Class
 
     Partial Public Class ModelTable
@@ -386,13 +229,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
                 pioState.SetValue("SourceWorkbookConnection", value, a1, a2)
             End Set
         End Property
-    End Class
-
-    Partial Public Class My
-        Private ReadOnly pioState As New StandInState()
-        Public Function Component(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Return Nothing
-        End Function
     End Class
 
     Partial Public Class PageSetup
@@ -507,26 +343,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
             End Get
             Set(ByVal value As Object)
                 pioState.SetValue("SourceData", value, a1, a2)
-            End Set
-        End Property
-    End Class
-
-    Partial Public Class Points
-        Private ReadOnly pioState As New StandInState()
-        Public Property Count(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("Count", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("Count", value, a1, a2)
-            End Set
-        End Property
-        Public Property Item(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("Item", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("Item", value, a1, a2)
             End Set
         End Property
     End Class
@@ -721,71 +537,7 @@ Namespace Global.Microsoft.Office.Interop.Excel
 
     Partial Public Class Range
         Private ReadOnly pioState As New StandInState()
-        Public Property Borders(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("Borders", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("Borders", value, a1, a2)
-            End Set
-        End Property
-        Public Property FormatConditions(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("FormatConditions", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("FormatConditions", value, a1, a2)
-            End Set
-        End Property
-        Public Property FormulaHidden(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("FormulaHidden", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("FormulaHidden", value, a1, a2)
-            End Set
-        End Property
-        Public Property HasArray(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("HasArray", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("HasArray", value, a1, a2)
-            End Set
-        End Property
-        Public Property Hidden(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("Hidden", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("Hidden", value, a1, a2)
-            End Set
-        End Property
-        Public Property MergeArea(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("MergeArea", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("MergeArea", value, a1, a2)
-            End Set
-        End Property
         ''' <summary>Rows and columns are at outline level 1 until they are grouped.</summary>
-        Public Property OutlineLevel(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("OutlineLevel", Function() 1, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("OutlineLevel", value, a1, a2)
-            End Set
-        End Property
-        Public Property PageBreak(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("PageBreak", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("PageBreak", value, a1, a2)
-            End Set
-        End Property
         Public Property Validation(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
             Get
                 Return pioState.GetValue("Validation", Nothing, a1, a2)
@@ -796,100 +548,8 @@ Namespace Global.Microsoft.Office.Interop.Excel
         End Property
     End Class
 
-    Partial Public Class Scenario
-        Private ReadOnly pioState As New StandInState()
-        Public Function ChangeScenario(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Return Nothing
-        End Function
-        Public Property ChangingCells(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("ChangingCells", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("ChangingCells", value, a1, a2)
-            End Set
-        End Property
-        Public Property Comment(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("Comment", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("Comment", value, a1, a2)
-            End Set
-        End Property
-        Public Property [Name](Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("Name", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("Name", value, a1, a2)
-            End Set
-        End Property
-        Public Function Show(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Return Nothing
-        End Function
-        Public Property Values(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("Values", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("Values", value, a1, a2)
-            End Set
-        End Property
-    End Class
-
-    Partial Public Class Scenarios
-        Private ReadOnly pioState As New StandInState()
-        Public Property Count(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("Count", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("Count", value, a1, a2)
-            End Set
-        End Property
-        Public Property Item(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("Item", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("Item", value, a1, a2)
-            End Set
-        End Property
-    End Class
-
     Partial Public Class Series
         Private ReadOnly pioState As New StandInState()
-        Public Function ApplyDataLabels(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Return Nothing
-        End Function
-        Public Property Border(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("Border", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("Border", value, a1, a2)
-            End Set
-        End Property
-        Public Function DataLabels(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Return Nothing
-        End Function
-        Public Property Format(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("Format", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("Format", value, a1, a2)
-            End Set
-        End Property
-        Public Property Points(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("Points", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("Points", value, a1, a2)
-            End Set
-        End Property
         Public Function [Select](Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
             Return Nothing
         End Function
@@ -921,14 +581,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
                 pioState.SetValue("ControlFormat", value, a1, a2)
             End Set
         End Property
-        Public Property Fill(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("Fill", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("Fill", value, a1, a2)
-            End Set
-        End Property
         Public Property FormControlType(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
             Get
                 Return pioState.GetValue("FormControlType", Nothing, a1, a2)
@@ -945,15 +597,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
                 pioState.SetValue("Locked", value, a1, a2)
             End Set
         End Property
-        Public Function PictureFormat(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Return Nothing
-        End Function
-        Public Function ScaleHeight(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Return Nothing
-        End Function
-        Public Function ScaleWidth(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Return Nothing
-        End Function
         Public Property SoftEdge(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
             Get
                 Return pioState.GetValue("SoftEdge", Nothing, a1, a2)
@@ -989,18 +632,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
         End Property
     End Class
 
-    Partial Public Class Shapes
-        Private ReadOnly pioState As New StandInState()
-        Public Property AddChart(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("AddChart", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("AddChart", value, a1, a2)
-            End Set
-        End Property
-    End Class
-
     Partial Public Class Slicer
         Private ReadOnly pioState As New StandInState()
         Public Property SlicerCache(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
@@ -1029,26 +660,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
             End Get
             Set(ByVal value As Object)
                 pioState.SetValue("Selected", value, a1, a2)
-            End Set
-        End Property
-    End Class
-
-    Partial Public Class SparklineGroup
-        Private ReadOnly pioState As New StandInState()
-        Public Property Points(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("Points", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("Points", value, a1, a2)
-            End Set
-        End Property
-        Public Property SeriesColor(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("SeriesColor", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("SeriesColor", value, a1, a2)
             End Set
         End Property
     End Class
@@ -1111,20 +722,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
                 pioState.SetValue("Type", value, a1, a2)
             End Set
         End Property
-    End Class
-
-    Partial Public Class Window
-        Private ReadOnly pioState As New StandInState()
-        Public Function Split(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Return Nothing
-        End Function
-    End Class
-
-    Partial Public Class Windows
-        Private ReadOnly pioState As New StandInState()
-        Public Function Forms(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Return Nothing
-        End Function
     End Class
 
     Partial Public Class Workbook
@@ -1222,14 +819,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
             End Get
             Set(ByVal value As Object)
                 pioState.SetValue("Outline", value, a1, a2)
-            End Set
-        End Property
-        Public Property Scenarios(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("Scenarios", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("Scenarios", value, a1, a2)
             End Set
         End Property
         Public Property VPageBreaks(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object

@@ -117,13 +117,18 @@ Namespace Global.Microsoft.Office.Interop.Excel
         End Property
 
         Public Property Saved As Boolean = True
-        Public Property ReadOnlyRecommended As Boolean
         Public Property HasPassword As Boolean
         Public Property MultiUserEditing As Boolean
-        Public Property KeepChangeHistory As Boolean
         Public ReadOnly Property Theme As New Microsoft.Office.Core.OfficeTheme()
         Public Property FileFormat As XlFileFormat = XlFileFormat.xlOpenXMLWorkbook
-        Public ReadOnly Property CustomViews As New CustomViews()
+        Private pioCustomViews As CustomViews
+
+        Public ReadOnly Property CustomViews As CustomViews
+            Get
+                If pioCustomViews Is Nothing Then pioCustomViews = New CustomViews(CType(Me, Workbook))
+                Return pioCustomViews
+            End Get
+        End Property
         Public ReadOnly Property BuiltinDocumentProperties As New Microsoft.Office.Core.DocumentProperties(True)
         Public ReadOnly Property CustomDocumentProperties As New Microsoft.Office.Core.DocumentProperties()
 
@@ -184,19 +189,12 @@ Namespace Global.Microsoft.Office.Interop.Excel
             pioName = IO.Path.GetFileName(full)
         End Sub
 
-        Public Sub SaveCopyAs(ByVal Filename As Object)
-            Write(IO.Path.GetFullPath(CStr(Filename)))
-        End Sub
-
         ''' <summary>Closes the workbook, saving it first when SaveChanges is True.</summary>
         Public Sub Close(Optional ByVal SaveChanges As Object = Nothing, Optional ByVal Filename As Object = Nothing, Optional ByVal RouteWorkbook As Object = Nothing)
             If SaveChanges IsNot Nothing AndAlso Not TypeOf SaveChanges Is System.Reflection.Missing AndAlso CBool(SaveChanges) Then
                 If Filename IsNot Nothing AndAlso Not TypeOf Filename Is System.Reflection.Missing Then SaveAs(Filename) Else Save()
             End If
             pioApplication.Workbooks.Remove(CType(Me, Workbook))
-        End Sub
-
-        Public Sub Protect(Optional ByVal Password As Object = Nothing, Optional ByVal Structure_ As Object = Nothing, Optional ByVal Windows As Object = Nothing)
         End Sub
 
         ''' <summary>Applies a theme file's colours and fonts to the workbook.</summary>
@@ -217,6 +215,10 @@ Namespace Global.Microsoft.Office.Interop.Excel
             For Each item As Name In pioNames
                 root.Add(New XElement("Name", New XAttribute("Name", item.Name), New XAttribute("RefersTo", If(item.RefersTo, ""))))
             Next
+            ' The theme: its twelve colours, then the major and minor fonts of each script.
+            Dim fonts = {Theme.ThemeFontScheme.MajorFont, Theme.ThemeFontScheme.MinorFont}.SelectMany(Function(f) f.Cast(Of Microsoft.Office.Core.ThemeFont)())
+            root.Add(New XElement("Theme", Theme.ThemeColorScheme.Cast(Of Microsoft.Office.Core.ThemeColor)().Select(Function(c) New XElement("Color", c.RGB)),
+                                  fonts.Select(Function(f) New XElement("Font", If(f.Name, "")))))
             root.Save(file)
             Saved = True
         End Sub
@@ -239,6 +241,17 @@ Namespace Global.Microsoft.Office.Interop.Excel
             For Each nameXml As XElement In root.Elements("Name")
                 book.Names.Add(nameXml.Attribute("Name").Value, nameXml.Attribute("RefersTo").Value)
             Next
+            If root.Element("Theme") IsNot Nothing Then
+                Dim colors = root.Element("Theme").Elements("Color").ToList()
+                For i As Integer = 0 To colors.Count - 1
+                    book.Theme.ThemeColorScheme.Colors(CType(i + 1, Microsoft.Office.Core.MsoThemeColorSchemeIndex)).RGB = CInt(colors(i).Value)
+                Next
+                Dim fonts = {book.Theme.ThemeFontScheme.MajorFont, book.Theme.ThemeFontScheme.MinorFont}.SelectMany(Function(f) f.Cast(Of Microsoft.Office.Core.ThemeFont)()).ToList()
+                Dim names = root.Element("Theme").Elements("Font").ToList()
+                For i As Integer = 0 To Math.Min(fonts.Count, names.Count) - 1
+                    fonts(i).Name = names(i).Value
+                Next
+            End If
             If book.Sheets.Count = 0 Then book.AddSheet("Feuil1")
             book.Saved = True
             Return book
@@ -300,17 +313,9 @@ Namespace Global.Microsoft.Office.Interop.Excel
             pioParent.Saved = False
         End Sub
 
-        Friend Sub Move(ByVal sheet As Worksheet, ByVal position As Integer)
-            Items.Remove(sheet)
-            Items.Insert(Math.Max(0, Math.Min(position, Items.Count)), sheet)
-        End Sub
-
         Friend Function IndexOf(ByVal sheet As Worksheet) As Integer
             Return Items.IndexOf(sheet) + 1
         End Function
-
-        Public Sub [Select](Optional ByVal Replace As Object = Nothing)
-        End Sub
     End Class
 
     Public Class Name
@@ -378,9 +383,24 @@ Namespace Global.Microsoft.Office.Interop.Excel
         Public Property SplitRow As Integer
         Public Property SplitColumn As Integer
         Public Property FreezePanes As Boolean
+
+        ''' <summary>True when the window is split, not frozen, at a row or a column; True splits it at the active cell, False removes the split.</summary>
+        Public Property Split As Boolean
+            Get
+                Return Not FreezePanes AndAlso (SplitRow <> 0 OrElse SplitColumn <> 0)
+            End Get
+            Set(ByVal value As Boolean)
+                If value AndAlso SplitRow = 0 AndAlso SplitColumn = 0 Then
+                    SplitRow = ActiveCell.Row - 1
+                    SplitColumn = ActiveCell.Column - 1
+                ElseIf Not value Then
+                    SplitRow = 0
+                    SplitColumn = 0
+                    FreezePanes = False
+                End If
+            End Set
+        End Property
         Public Property DisplayFormulas As Boolean
-        Public Property DisplayGridlines As Boolean = True
-        Public Property DisplayHeadings As Boolean = True
         Public Property View As XlWindowView = XlWindowView.xlNormalView
         Public Property Visible As Boolean = True
         Friend pioActiveCell As Range
@@ -415,12 +435,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
             Get
                 If pioSelection Is Nothing OrElse (TypeOf pioSelection Is Range AndAlso CType(pioSelection, Range).Worksheet IsNot pioBook.ActiveSheet) Then Return ActiveCell
                 Return pioSelection
-            End Get
-        End Property
-
-        Public ReadOnly Property RangeSelection As Range
-            Get
-                Return If(TryCast(Selection, Range), ActiveCell)
             End Get
         End Property
 

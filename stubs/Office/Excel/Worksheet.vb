@@ -16,6 +16,8 @@ Namespace Global.Microsoft.Office.Interop.Excel
         Public Locked As Boolean = True
         Public Merged As Boolean
         Public StyleName As String = "Normal"
+        ''' <summary>The formats set on the cell (Font.Bold, Interior.Color, HorizontalAlignment, ...).</summary>
+        Public ReadOnly Formats As New Dictionary(Of String, Object)
     End Class
 
     ''' <summary>The worksheet's members (the interop's _Worksheet interface).</summary>
@@ -33,9 +35,22 @@ Namespace Global.Microsoft.Office.Interop.Excel
         Public Property Name As String
         Public Property Visible As XlSheetVisibility = XlSheetVisibility.xlSheetVisible
         Public Property ProtectContents As Boolean
-        Public Property AutoFilterMode As Boolean
-        Public Property EnableSelection As Integer
         Public Property StandardWidth As Double = 8.43
+        ''' <summary>The widths set on columns; the others have the standard one.</summary>
+        Friend ReadOnly ColumnWidths As New Dictionary(Of Integer, Double)
+
+        ''' <summary>What is set on whole rows ("R5.Hidden") and columns ("C2.Hidden").</summary>
+        Friend ReadOnly LineFormats As New Dictionary(Of String, Object)
+
+        Friend Function LineFormat(ByVal key As String, ByVal name As String, ByVal byDefault As Object) As Object
+            Dim v As Object = Nothing
+            Return If(LineFormats.TryGetValue(key & name, v), v, byDefault)
+        End Function
+
+        Friend Function ColumnWidth(ByVal c As Integer) As Object
+            Dim width As Double
+            Return If(ColumnWidths.TryGetValue(c, width), width, StandardWidth)
+        End Function
         Public ReadOnly Property Shapes As New Shapes()
         Public ReadOnly Property Comments As New Comments(Me)
         Public ReadOnly Property Tab As New Tab()
@@ -43,6 +58,14 @@ Namespace Global.Microsoft.Office.Interop.Excel
         Public ReadOnly Property ListObjects As New ListObjects()
         Private ReadOnly pioChartObjects As New ChartObjects()
         Private ReadOnly pioPivotTables As New PivotTables()
+        Private pioScenarios As Scenarios
+
+        ''' <summary>The sheet's scenarios, or one of them.</summary>
+        Public Function Scenarios(Optional ByVal Index As Object = Nothing) As Object
+            If pioScenarios Is Nothing Then pioScenarios = New Scenarios(CType(Me, Worksheet))
+            If Index Is Nothing OrElse TypeOf Index Is System.Reflection.Missing Then Return pioScenarios
+            Return pioScenarios(Index)
+        End Function
 
         ''' <summary>The sheet's embedded charts, or one of them.</summary>
         Public Function ChartObjects(Optional ByVal Index As Object = Nothing) As Object
@@ -97,15 +120,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
         Public ReadOnly Property Columns As Range
             Get
                 Return Cells
-            End Get
-        End Property
-
-        ''' <summary>The smallest rectangle holding every cell that has a value, formula or note.</summary>
-        Public ReadOnly Property UsedRange As Range
-            Get
-                Dim used As List(Of Long) = CellsByKey.Where(Function(c) c.Value.Value IsNot Nothing OrElse c.Value.Formula IsNot Nothing OrElse c.Value.Note IsNot Nothing).Select(Function(c) c.Key).ToList()
-                If used.Count = 0 Then Return Range("A1")
-                Return New Range(CType(Me, Worksheet), CInt(used.Min(Function(k) k \ MaxColumns)), CInt(used.Min(Function(k) k Mod MaxColumns)), CInt(used.Max(Function(k) k \ MaxColumns)), CInt(used.Max(Function(k) k Mod MaxColumns)))
             End Get
         End Property
 
@@ -176,27 +190,12 @@ Namespace Global.Microsoft.Office.Interop.Excel
             pioBook.Sheets.Delete(CType(Me, Worksheet))
         End Sub
 
-        Public Sub Move(Optional ByVal Before As Object = Nothing, Optional ByVal After As Object = Nothing)
-            If TypeOf Before Is Worksheet Then pioBook.Sheets.Move(CType(Me, Worksheet), CType(Before, Worksheet).Index - 1)
-            If TypeOf After Is Worksheet Then pioBook.Sheets.Move(CType(Me, Worksheet), CType(After, Worksheet).Index)
-        End Sub
-
-        Public Sub Protect(Optional ByVal Password As Object = Nothing, Optional ByVal DrawingObjects As Object = Nothing, Optional ByVal Contents As Object = Nothing, Optional ByVal Scenarios As Object = Nothing, Optional ByVal UserInterfaceOnly As Object = Nothing, Optional ByVal AllowFormattingCells As Object = Nothing)
-            ProtectContents = True
-        End Sub
-
-        Public Sub Unprotect(Optional ByVal Password As Object = Nothing)
-            ProtectContents = False
-        End Sub
-
-        Public Sub Calculate()
-        End Sub
-
         Friend Function ToXml() As XElement
             Dim element As New XElement("Worksheet", New XAttribute("Name", Name), New XAttribute("Visible", CInt(Visible)))
             For Each item As ChartObject In pioChartObjects
                 element.Add(New XElement("ChartObject", New XAttribute("Name", item.Name), item.Chart.ToXml()))
             Next
+            element.Add(Shapes.ToXml())
             For Each pair As KeyValuePair(Of Long, Cell) In CellsByKey
                 Dim c As Cell = pair.Value
                 Dim x As New XElement("Cell", New XAttribute("Key", pair.Key), New XAttribute("NumberFormat", c.NumberFormat))
@@ -206,6 +205,10 @@ Namespace Global.Microsoft.Office.Interop.Excel
                 If c.Formula IsNot Nothing Then x.Add(New XAttribute("Formula", c.Formula))
                 If c.Note IsNot Nothing Then x.Add(New XAttribute("Note", c.Note))
                 element.Add(x)
+            Next
+            For Each item As Scenario In CType(Scenarios(), Scenarios)
+                element.Add(New XElement("Scenario", New XAttribute("Name", item.Name), New XAttribute("Comment", If(item.Comment, "")), New XAttribute("ChangingCells", item.ChangingCells.Address()),
+                                         item.pioValues.Select(Function(v) New XElement("Value", New XAttribute("Type", v.GetType().FullName), Convert.ToString(v, Globalization.CultureInfo.InvariantCulture)))))
             Next
             Return element
         End Function
@@ -217,12 +220,19 @@ Namespace Global.Microsoft.Office.Interop.Excel
                 item.Name = x.Attribute("Name").Value
                 item.Chart.FromXml(x.Element("Chart"))
             Next
+            For Each x As XElement In element.Elements("Shape")
+                Shapes.FromXml(x)
+            Next
             For Each x As XElement In element.Elements("Cell")
                 Dim c As New Cell With {.NumberFormat = x.Attribute("NumberFormat").Value, .Formula = x.Attribute("Formula")?.Value, .Note = x.Attribute("Note")?.Value}
                 If x.Attribute("Value") IsNot Nothing Then
                     c.Value = Convert.ChangeType(x.Attribute("Value").Value, Type.GetType(x.Attribute("Type").Value), Globalization.CultureInfo.InvariantCulture)
                 End If
                 CellsByKey(CLng(x.Attribute("Key").Value)) = c
+            Next
+            For Each x As XElement In element.Elements("Scenario")
+                CType(Scenarios(), Scenarios).Add(x.Attribute("Name").Value, x.Attribute("ChangingCells").Value,
+                                                  x.Elements("Value").Select(Function(v) Convert.ChangeType(v.Value, Type.GetType(v.Attribute("Type").Value), Globalization.CultureInfo.InvariantCulture)).ToArray(), x.Attribute("Comment").Value)
             Next
         End Sub
     End Class
@@ -249,8 +259,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
         Public Property LeftHeader As String = ""
         Public Property RightFooter As String = ""
         Public Property Zoom As Object = 100
-        Public Property FitToPagesWide As Object = 1
-        Public Property FitToPagesTall As Object = 1
     End Class
 
     Public Class Comment
@@ -261,7 +269,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
         End Sub
 
         Public Property Visible As Boolean
-        Public Property Author As String = Environment.UserName
 
         Public ReadOnly Property Parent As Range
             Get
@@ -311,15 +318,13 @@ Namespace Global.Microsoft.Office.Interop.Excel
 
     Public Class Hyperlink
         Public Property Address As String
-        Public Property SubAddress As String
-        Public Property TextToDisplay As String
     End Class
 
     Public Class Hyperlinks
         Inherits Collection(Of Hyperlink)
 
         Public Function Add(ByVal Anchor As Object, ByVal Address As String, Optional ByVal SubAddress As Object = Nothing, Optional ByVal ScreenTip As Object = Nothing, Optional ByVal TextToDisplay As Object = Nothing) As Hyperlink
-            Dim item As New Hyperlink With {.Address = Address, .SubAddress = CStr(SubAddress), .TextToDisplay = CStr(TextToDisplay)}
+            Dim item As New Hyperlink With {.Address = Address}
             Items.Add(item)
             Return item
         End Function

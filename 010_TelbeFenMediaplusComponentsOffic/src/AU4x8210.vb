@@ -468,9 +468,9 @@ Class AU4x8210
             Dim Result As AU.ReadyState = My.Component.TestComplete.CommonTasks(Resources)
             If Result.ReadyState <> 1 Then
 
-                ' Only the None state closes the open files in the folders before returning. A
+                ' Only a ready state of 0 closes the open files in the folders before returning. A
                 ' failure while closing replaces the original result.
-                If Result.ReadyState = AU.ReadyState.EnuReadyState.None Then
+                If Result.ReadyState = 0 Then
                     ' Fermeture des fichiers ouverts
                     Dim GlobalResult As AU.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If GlobalResult.ReadyState <> 1 Then

@@ -361,9 +361,9 @@ Friend Class AU4x8810
 			'On commence par vérifier que tout est OKy
 			Dim retval As ReadyState = My.Component.TestComplete.CommonTasks(Resources)
 			If retval.ReadyState <> 1 Then
-				' Only the None state also closes the files in the working and template folders
+				' Only a state of 0 also closes the files in the working and template folders
 				' before returning. Any other failing state returns without closing anything.
-				If retval.ReadyState = ReadyState.EnuReadyState.None Then
+				If retval.ReadyState = 0 Then
 					'Fermer aussi les modèles JalralorSurDemande si Template pas bon
                     Dim retvalClose As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
 					If retvalClose.ReadyState <> 1 Then

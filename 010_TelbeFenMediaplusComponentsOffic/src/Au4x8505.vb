@@ -491,9 +491,9 @@ Friend Class AU4x8505
 
             'test de l'etat du fichier
             If rtsValues.ReadyState <> 1 Then
-                ' Only the None state closes the files in the working and template folders before
+                ' Only state 0 closes the files in the working and template folders before
                 ' returning. Any other non-ready state is returned with the files left open.
-                If rtsValues.ReadyState = Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
+                If rtsValues.ReadyState = 0 Then
                     Dim rst As Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     'le reste du fichier
                     If rst.ReadyState <> 1 Then

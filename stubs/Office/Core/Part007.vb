@@ -65,8 +65,6 @@ Namespace Global.Microsoft.Office.Core
     Partial Public Class Crop
         Public Property PictureWidth As Single
         Public Property PictureHeight As Single
-        Public Property PictureOffsetX As Single
-        Public Property PictureOffsetY As Single
     End Class
 
     ''' <summary>The digital signatures of a document, and whether their pane is shown.</summary>

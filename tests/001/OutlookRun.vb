@@ -1,7 +1,6 @@
 ' Test helper: part 001's component started as the example host starts it, with the registry key and
 ' resource tables an Outlook 2013 exercise reads, and the stand-in Outlook the learner works in.
 Imports Microsoft.Win32
-Imports Outlook = Microsoft.Office.Interop.Outlook
 Imports ComponentManager = TelbeFen.Mediaplus.Client.Plugin.Base.V1.Component.Manager
 
 Public Class OutlookRun
@@ -44,24 +43,14 @@ Public Class OutlookRun
         Return Start(GetType(TelbeFen.Mediaplus.Components.Office.V2013.Outlook.Manager).Assembly, ids, "UseWait", "False")
     End Function
 
-    ''' <summary>The Outlook the component runs (the running object table's last entry), Nothing when none runs.</summary>
-    Public Shared ReadOnly Property Outlook As Outlook._Application
-        Get
-            Return Global.Microsoft.Office.Interop.Outlook.Application.RunningInstances.LastOrDefault()
-        End Get
-    End Property
-
     ''' <summary>
     ''' Disposes the component as the host does. Its ApplicationManager quits Outlook, then ends with
-    ''' Marshal.FinalReleaseComObject, which throws on a stand-in object here (README), before it
+    ''' Marshal.FinalReleaseComObject, which throws on a stand-in object here (README; the client reports it), before it
     ''' clears its Shared Outlook field: the helper clears that field as the next line would, so that
     ''' the next test's component starts its own Outlook.
     ''' </summary>
     Public Overloads Sub Dispose() Implements IDisposable.Dispose
-        Try
-            If Manager IsNot Nothing Then Manager.Dispose()
-        Catch ex As TelbeFen.Common.Exceptions.WindowsApplicationException When TypeOf ex.InnerException Is ArgumentException
-        End Try
+        If Manager IsNot Nothing Then Manager.Dispose()
         Manager = Nothing
         Dim applicationManager As Type = GetType(TelbeFen.Mediaplus.Components.Office.V2013.Outlook.Manager).Assembly.GetType("TelbeFen.Mediaplus.Components.Office.V2013.Outlook.AssignedUnits.My.Component.ApplicationManager")
         applicationManager.GetField("outlookApp", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, Nothing)

@@ -2,16 +2,14 @@
 ' as the host drives it, the learner's work done on the stand-in Outlook or the animation's variables.
 Imports Microsoft.Win32
 Imports TelbeFen.Mediaplus.Client.Plugin.Base.V1.Forms
-Imports Ol = Microsoft.Office.Interop.Outlook
 
 Public Class OutlookTests
 
     ''' <summary>AU7x6101 asks the learner to show the Sent Items folder.</summary>
-    Private Shared Function StartSentItemsUnit(run As OutlookRun) As Ol._Application
+    Private Shared Sub StartSentItemsUnit(run As OutlookRun)
         run.SetUnitStrings("AU7x6101", "Html_Response_A", "Show the sent items")
         run.StartUnits("7x6101")
-        Return OutlookRun.Outlook
-    End Function
+    End Sub
 
     ''' <summary>An animation unit (graded from the animation's Bravo variable): its page and its table.</summary>
     Private Shared Sub SetAnimationUnit(run As OutlookRun, unit As String)

@@ -53,15 +53,12 @@ Public Class OutlookRun
 
     ''' <summary>
     ''' Disposes the component as the host does. Its ApplicationManager quits Outlook, then ends with
-    ''' Marshal.FinalReleaseComObject, which throws on a stand-in object here (README), before it
+    ''' Marshal.FinalReleaseComObject, which throws on a stand-in object here (README; the client reports it), before it
     ''' clears its Shared Outlook field: the helper clears that field as the next line would, so that
     ''' the next test's component starts its own Outlook.
     ''' </summary>
     Public Overloads Sub Dispose() Implements IDisposable.Dispose
-        Try
-            If Manager IsNot Nothing Then Manager.Dispose()
-        Catch ex As TelbeFen.Common.Exceptions.WindowsApplicationException When TypeOf ex.InnerException Is ArgumentException
-        End Try
+        If Manager IsNot Nothing Then Manager.Dispose()
         Manager = Nothing
         Dim applicationManager As Type = GetType(TelbeFen.Mediaplus.Components.Office.V2016.Outlook.Manager).Assembly.GetType("TelbeFen.Mediaplus.Components.Office.V2016.Outlook.AssignedUnits.My.Component.ApplicationManager")
         applicationManager.GetField("outlookApp", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, Nothing)

@@ -36,6 +36,38 @@ Public Class Excel2013Tests
     End Sub
 
     <Fact>
+    Public Sub FrozenPanesUnit_WantsColumnsAAndBFrozen_NoneHidden_AndTheViewAtColumnK()
+        Using run As New Excel2013Run()
+            run.WritePracticeFile()
+            run.SetUnitStrings("AU4x6309", "File_SourceName_1", Excel2013Run.PracticeFile, "File_DestinationName_1", Excel2013Run.PracticeFile,
+                               "Html_Response_A", "Show the hidden columns", "Html_Response_D", "Freeze two columns")
+            run.StartUnits("4x6309")
+            Dim excel As Xl._Application = Excel2013Run.Excel
+            ' The learner removes the row split, freezes the panes from a cell and scrolls to column K.
+            Dim freezeFrom = Sub(cell As String)
+                                 excel.ActiveWindow.Split = False
+                                 excel.Range(cell).Select()
+                                 excel.ActiveWindow.FreezePanes = True
+                                 excel.ActiveWindow.ScrollColumn = 11
+                             End Sub
+            CType(excel.ActiveWorkbook.Sheets(1), Xl.Worksheet).Columns("C:J").Hidden = True
+            freezeFrom("C1")
+            run.Manager.TestCurrentAU()
+            Assert.Equal("Show the hidden columns", run.LastResult.Message)
+
+            run.Manager.StartAgain()
+            freezeFrom("B1")
+            run.Manager.TestCurrentAU()
+            Assert.Equal("Freeze two columns", run.LastResult.Message)
+
+            run.Manager.StartAgain()
+            freezeFrom("C1")
+            run.Manager.TestCurrentAU()
+            Assert.Equal(100, run.LastResult.Score)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Navigation_GoesToTheNextUnit_StartsAgain_AndQuitsOnlyWhenExcelIsNotBusy()
         Using run As New Excel2013Run()
             run.SetUnitStrings("AU4x6111", "File_SourceName_1", Excel2013Run.PracticeFile, "File_DestinationName_1", Excel2013Run.PracticeFile)

@@ -1,5 +1,6 @@
 ' Part 006's jobs, through its Manager as the example host starts it: an interactive AU graded,
 ' an Html AU graded, and the component's navigation.
+Imports System.Xml.Linq
 Imports Microsoft.Office.Interop.Word
 
 Public Class ComponentTests
@@ -26,6 +27,26 @@ Public Class ComponentTests
             manager.TestCurrentAU()
             Assert.Equal(100, run.LastResult.Score)
             Assert.Equal("Well done", run.LastResult.Message)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub HeadingsAU_TakesTheLevelOfTheLearnersHeadingStyle()
+        Using run As New WordRun()
+            ' Five titles, one paragraph each, bookmarked s01 to s05.
+            Dim document As New XElement("Document")
+            For i As Integer = 0 To 4
+                document.Add(New XElement("Paragraph", New XElement("Font"), New XElement("Text", "Title " & i)))
+                document.Add(New XElement("Bookmark", New XAttribute("Name", "s0" & (i + 1)), New XAttribute("Start", 8 * i), New XAttribute("End", 8 * i + 7)))
+            Next
+            document.Save(Path.Combine(run.SourceFolder, "Titles.docx"))
+            run.SetAUStrings("AU3x8812", "File_SourceName_1", "Titles.docx", "File_DestinationName_1", "Titles.docx")
+            Dim manager = run.Start(WordRun.Component, {"3x8812"}, "UseWait", "False")
+            For i As Integer = 1 To 5
+                run.Word.ActiveDocument.Bookmarks("s0" & i).Range.Style = "Heading 2"
+            Next
+            manager.TestCurrentAU()
+            Assert.Equal(100, run.LastResult.Score)
         End Using
     End Sub
 

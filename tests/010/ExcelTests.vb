@@ -33,6 +33,47 @@ Public Class ExcelTests
         End Using
     End Sub
 
+    ''' <summary>AU4x8404's workbook: four rows of quarterly figures (G4:K7) and their clustered column chart.</summary>
+    Private Shared Sub WriteChartPracticeFile(run As ExcelRun)
+        Dim excel As New Xl.ApplicationClass16()
+        Try
+            Dim book As Xl.Workbook = excel.Workbooks.Add()
+            Dim sheet As Xl.Worksheet = CType(book.Sheets(1), Xl.Worksheet)
+            sheet.Name = "Sales"
+            Dim chart As Xl.Chart = CType(sheet.ChartObjects(), Xl.ChartObjects).Add(0, 0, 480, 288).Chart
+            For r As Integer = 4 To 7
+                sheet.Cells(r, 7).Value = "Line " & r
+                For c As Integer = 8 To 11
+                    sheet.Cells(3, c).Value = "Q" & (c - 7)
+                    sheet.Cells(r, c).Value = 10.0 * r + c
+                Next
+                CType(chart.SeriesCollection(), Xl.SeriesCollection).NewSeries().Formula = "=SERIES('Sales'!$G$" & r & ",'Sales'!$H$3:$K$3,'Sales'!$H$" & r & ":$K$" & r & "," & (r - 3) & ")"
+            Next
+            book.SaveAs(Path.Combine(run.SourceFolder, "Chart.xlsx"))
+        Finally
+            excel.Quit()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ChartLabelsUnit_WantsEveryPointOfTheSecondSeriesLabelled()
+        Using run As New ExcelRun()
+            WriteChartPracticeFile(run)
+            run.SetUnitStrings("AU4x8404", "File_SourceName_1", "Chart.xlsx", "File_DestinationName_1", "Chart.xlsx",
+                               "Html_Response_B", "Label every point of the series")
+            run.StartUnits("4x8404")
+            Dim secondSeries = Function() CType(CType(CType(ExcelRun.Excel.ActiveWorkbook.Sheets(1), Xl.Worksheet).ChartObjects(1), Xl.ChartObject).Chart.SeriesCollection(2), Xl.Series)
+            CType(secondSeries().Points(2), Xl.Point).ApplyDataLabels()
+            run.Manager.TestCurrentAU()
+            Assert.Equal("Label every point of the series", run.LastResult.Message)
+
+            run.Manager.StartAgain()
+            secondSeries().ApplyDataLabels()
+            run.Manager.TestCurrentAU()
+            Assert.Equal(100, run.LastResult.Score)
+        End Using
+    End Sub
+
     <Fact>
     Public Sub Navigation_GoesToTheNextUnit_StartsAgain_AndQuitsOnlyWhenExcelIsNotBusy()
         Using run As New ExcelRun()

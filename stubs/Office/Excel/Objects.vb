@@ -750,10 +750,10 @@ Namespace Global.Microsoft.Office.Interop.Excel
             Return PointList()(CInt(Index) - 1)
         End Function
 
-        ''' <summary>True when a point of the series has its label; setting it labels or unlabels them all.</summary>
+        ''' <summary>True when the series shows its labels (every point has its label); setting it labels or unlabels them all.</summary>
         Public Property HasDataLabels As Boolean
             Get
-                Return PointList().Any(Function(p) p.HasDataLabel)
+                Return PointList().Count > 0 AndAlso PointList().All(Function(p) p.HasDataLabel)
             End Get
             Set(ByVal v As Boolean)
                 PointList().ForEach(Sub(p) p.HasDataLabel = v)

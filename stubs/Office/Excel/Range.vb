@@ -588,6 +588,7 @@ Namespace Global.Microsoft.Office.Interop.Excel
 
             Default Public Overrides ReadOnly Property Item(ByVal RowIndex As Object, Optional ByVal ColumnIndex As Object = Nothing) As Range
                 Get
+                    If TypeOf RowIndex Is String Then Return pioOwner.pioSheet.Range(RowIndex)
                     Dim n As Integer = CInt(RowIndex) - 1
                     If pioRows Then Return New Range(pioOwner.pioSheet, Row + n, Column, Row + n, LastColumn)
                     Return New Range(pioOwner.pioSheet, Row, Column + n, LastRow, Column + n)

@@ -382,7 +382,21 @@ Namespace Global.Microsoft.Office.Interop.Excel
         Public Property ScrollColumn As Integer = 1
         Public Property SplitRow As Integer
         Public Property SplitColumn As Integer
+        Private pioFreezePanes As Boolean
+
+        ''' <summary>Whether the panes are frozen; True freezes them at the split, or at the active cell when the window is not split.</summary>
         Public Property FreezePanes As Boolean
+            Get
+                Return pioFreezePanes
+            End Get
+            Set(ByVal value As Boolean)
+                If value AndAlso SplitRow = 0 AndAlso SplitColumn = 0 Then
+                    SplitRow = ActiveCell.Row - 1
+                    SplitColumn = ActiveCell.Column - 1
+                End If
+                pioFreezePanes = value
+            End Set
+        End Property
 
         ''' <summary>True when the window is split, not frozen, at a row or a column; True splits it at the active cell, False removes the split.</summary>
         Public Property Split As Boolean

@@ -113,13 +113,13 @@ Namespace Global.Microsoft.Office.Interop.Excel
 
         Public ReadOnly Property Rows As Range
             Get
-                Return Cells
+                Return Cells.Rows
             End Get
         End Property
 
         Public ReadOnly Property Columns As Range
             Get
-                Return Cells
+                Return Cells.Columns
             End Get
         End Property
 

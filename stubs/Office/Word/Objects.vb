@@ -161,8 +161,15 @@ Namespace Global.Microsoft.Office.Interop.Word
             pioDocument = document
             If name <> "" Then SetValue("NameLocal", name)
             SetValue("BuiltIn", builtIn)
+            SetValue("OutlineLevel", LevelOf(name))
             Font = New Font(New List(Of PropertyBag) From {Values})
         End Sub
+
+        ''' <summary>The outline level of a style's paragraphs: "Heading 1" to "Heading 9" are at levels 1 to 9, the others body text.</summary>
+        Friend Shared Function LevelOf(ByVal name As String) As WdOutlineLevel
+            Dim heading As Text.RegularExpressions.Match = Text.RegularExpressions.Regex.Match(name, "^Heading ([1-9])$")
+            Return If(heading.Success, CType(CInt(heading.Groups(1).Value), WdOutlineLevel), WdOutlineLevel.wdOutlineLevelBodyText)
+        End Function
 
         Public Property NameLocal As String
             Get

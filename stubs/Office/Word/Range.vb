@@ -476,7 +476,7 @@ Namespace Global.Microsoft.Office.Interop.Word
 
         Public Property OutlineLevel As WdOutlineLevel
             Get
-                Return [Get]("OutlineLevel", WdOutlineLevel.wdOutlineLevelBodyText)
+                Return [Get]("OutlineLevel", Style.LevelOf([Get]("Style", "Normal")))
             End Get
             Set(value As WdOutlineLevel)
                 [Set]("OutlineLevel", value)

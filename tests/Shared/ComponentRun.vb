@@ -3,6 +3,7 @@
 ' (Resources) and the animations' pages (Animations), and keeps what the host prints.
 Imports System.Reflection
 Imports System.Xml.Linq
+Imports Microsoft.Office.StandIn
 Imports TelbeFen.Mediaplus.Client.Plugin.Interfaces.AssignedUnit
 Imports TelbeFen.Mediaplus.Client.Plugin.Interfaces.Component.XmlConfig
 Imports ComponentManager = TelbeFen.Mediaplus.Client.Plugin.Base.V1.Component.Manager
@@ -14,6 +15,8 @@ Public Class ComponentRun
     Public ReadOnly Output As New StringWriter()
     Public Manager As ComponentManager
     Public LastResult As Result
+    ''' <summary>How many stand-in Office processes this test process had started before this run.</summary>
+    Private ReadOnly startedBefore As Integer = OfficeProcess.StartedIds.Count
 
     Public Sub New()
         Directory.CreateDirectory(SourceFolder)
@@ -62,8 +65,16 @@ Public Class ComponentRun
         Return Manager
     End Function
 
+    ''' <summary>Disposes the component, then ends by its id each stand-in Office process started during this run that still runs (a failed test's).</summary>
     Public Sub Dispose() Implements IDisposable.Dispose
         If Manager IsNot Nothing Then Manager.Dispose()
+        For Each id As Integer In OfficeProcess.StartedIds.Skip(startedBefore).ToArray()
+            Try
+                Process.GetProcessById(id).Kill()
+            Catch ex As ArgumentException
+            Catch ex As InvalidOperationException
+            End Try
+        Next
         Try
             Directory.Delete(Folder, True)
         Catch ex As IOException

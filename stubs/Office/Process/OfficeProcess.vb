@@ -39,6 +39,9 @@ Public Module OfficeProcess
         End Using
     End Sub
 
+    ''' <summary>The ids of the processes that Start started from this process, oldest first.</summary>
+    Public ReadOnly StartedIds As New List(Of Integer)
+
     ''' <summary>
     ''' Starts the stand-in process of an Office program under its executable's name (EXCEL,
     ''' WINWORD, …) and returns it once it has written its keys.
@@ -65,6 +68,9 @@ Public Module OfficeProcess
         Using shell As Process = Process.Start(info)
             Dim id As Integer = CInt(shell.StandardOutput.ReadLine())
             shell.StandardOutput.ReadLine()
+            SyncLock StartedIds
+                StartedIds.Add(id)
+            End SyncLock
             Return Process.GetProcessById(id)
         End Using
     End Function

@@ -753,7 +753,8 @@ Namespace Global.Microsoft.Office.Interop.Excel
         ''' <summary>True when the series shows its labels (every point has its label); setting it labels or unlabels them all.</summary>
         Public Property HasDataLabels As Boolean
             Get
-                Return PointList().Count > 0 AndAlso PointList().All(Function(p) p.HasDataLabel)
+                Dim points As List(Of Point) = PointList()
+                Return points.Count > 0 AndAlso points.All(Function(p) p.HasDataLabel)
             End Get
             Set(ByVal v As Boolean)
                 PointList().ForEach(Sub(p) p.HasDataLabel = v)

@@ -390,10 +390,7 @@ Namespace Global.Microsoft.Office.Interop.Excel
                 Return pioFreezePanes
             End Get
             Set(ByVal value As Boolean)
-                If value AndAlso SplitRow = 0 AndAlso SplitColumn = 0 Then
-                    SplitRow = ActiveCell.Row - 1
-                    SplitColumn = ActiveCell.Column - 1
-                End If
+                If value Then Split = True
                 pioFreezePanes = value
             End Set
         End Property

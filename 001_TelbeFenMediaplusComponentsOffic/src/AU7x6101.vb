@@ -135,6 +135,7 @@ Friend Class AU7x6101
         Catch ex As System.Exception
             Dim laex As New WindowsApplicationException("Une erreur est survenue durant la phase de " &
                                                         "pré - initialisation de la classe : " & Me.GetType.ToString, ex)
+            laex.ErrorNumber = enuExceptionNumber.AU7x6101_PreInit_Error
             Trace.TraceError("Error : " & laex.ToString())
             TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
             Throw laex

@@ -347,13 +347,13 @@ Friend Class AU7x6113
             Return True
 
         Catch ex As WindowsApplicationException
-            Tools.TraceHelp.DebutTrace(Me.GetType.ToString(), "isCorrectDate")
+            Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "isCorrectDate")
             Throw
         Catch ex As Exception
             Dim WinAppEx As New WindowsApplicationException("Une erreur est survenue durant la phase du isCorrectDate de la classe : " & Me.GetType.ToString, ex)
             WinAppEx.ErrorNumber = enuExceptionNumber.AU7x6113_isCorrectDate_Error
             Trace.TraceError("Error : " & WinAppEx.ToString())
-            Tools.TraceHelp.DebutTrace(Me.GetType.ToString(), "isCorrectDate")
+            Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "isCorrectDate")
             Throw WinAppEx
         End Try
     End Function

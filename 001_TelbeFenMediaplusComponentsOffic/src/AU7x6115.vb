@@ -237,9 +237,9 @@ Friend Class AU7x6115
         Try
             srcFolder = My.Component.ApplicationManager.Application.GetNamespace("MAPI").GetDefaultFolder(OlDefaultFolders.olFolderContacts)
             If My.Component.ApplicationManager.Application.ActiveExplorer.CurrentFolder IsNot Nothing Then
-                ' The folder check is a case-insensitive prefix match on FolderPath. A subfolder
-                ' such as \\x\Contacts\Sub passes when the Contacts path is \\x\Contacts.
-                If Not My.Component.ApplicationManager.Application.ActiveExplorer.CurrentFolder.FolderPath.ToLower.StartsWith(srcFolder.FolderPath.ToLower) Then
+                ' The folder check is a case-insensitive match on FolderPath: the Contacts folder
+                ' \\x\Contacts or a subfolder such as \\x\Contacts\Sub passes, \\x\Contacts2 does not.
+                If Not (My.Component.ApplicationManager.Application.ActiveExplorer.CurrentFolder.FolderPath.ToLower = srcFolder.FolderPath.ToLower OrElse My.Component.ApplicationManager.Application.ActiveExplorer.CurrentFolder.FolderPath.ToLower.StartsWith(srcFolder.FolderPath.ToLower + "\")) Then
                     result.Score = 0
                     result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
                     Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK)
@@ -333,7 +333,7 @@ Friend Class AU7x6115
 
             'supprime les contacts créés durant les tests
             For x As Integer = listContact.Count - 1 To 0 Step -1
-                If common.isInspectorOpened(currentContact.GetInspector) Then currentContact.GetInspector.Close(OlInspectorClose.olDiscard)
+                If common.isInspectorOpened(listContact(x).GetInspector) Then listContact(x).GetInspector.Close(OlInspectorClose.olDiscard)
                 ' The list is walked from the end. Each deletion gets a distinct name from its
                 ' index, for example JALRALORContact2.
                 jalralorManager.deleteCompleteItem(listContact(x), "JALRALORContact" + x.ToString)
@@ -499,7 +499,7 @@ Friend Class AU7x6115
                 ' and no postal code passes.
                 If (zipcode Or isten Or (item.BusinessAddressStreet.ToLower = My.Component.Resources.AuResources.GetStringValue("contact-9_property_address").ToLower And _
                     item.BusinessAddressCity.ToLower = My.Component.Resources.AuResources.GetStringValue("contact-9_property_zipcode").ToLower + " " + My.Component.Resources.AuResources.GetStringValue("contact-9_property_city").ToLower) And _
-                    (item.BusinessAddressPostalCode Is Nothing)) Then
+                    (String.IsNullOrEmpty(item.BusinessAddressPostalCode))) Then
                     TraceHelp.FinTrace(Me.GetType.ToString, "findContact")
                     Return True
                 Else
@@ -538,8 +538,8 @@ Friend Class AU7x6115
         If reg IsNot Nothing Then
             If reg.GetValue("ConfirmAddress") IsNot Nothing Then
                 userParameters.confirmAddress = reg.GetValue("ConfirmAddress")
-                reg.Close()
             End If
+            reg.Close()
         End If
         TraceHelp.FinTrace(Me.GetType.ToString, "saveRegistryKey")
     End Sub
@@ -556,7 +556,7 @@ Friend Class AU7x6115
         If userParameters.confirmAddress <> -1 Then
             reg = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\15.0\Outlook\Contact", True)
             If reg Is Nothing Then
-                Registry.CurrentUser.CreateSubKey("Software\Microsoft\Office\15.0\Outlook\Contact")
+                Registry.CurrentUser.CreateSubKey("Software\Microsoft\Office\15.0\Outlook\Contact").Close()
                 reg = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\15.0\Outlook\Contact", True)
             End If
             reg.SetValue("ConfirmAddress", userParameters.confirmAddress, RegistryValueKind.DWord)
@@ -566,8 +566,8 @@ Friend Class AU7x6115
             If reg IsNot Nothing Then
                 If reg.GetValue("ConfirmAddress") IsNot Nothing Then
                     reg.DeleteValue("ConfirmAddress")
-                    reg.Close()
                 End If
+                reg.Close()
             End If
         End If
         TraceHelp.FinTrace(Me.GetType.ToString, "restoreRegistryKey")

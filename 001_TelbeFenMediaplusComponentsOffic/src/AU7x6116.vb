@@ -161,6 +161,10 @@ Class AU7x6116
             commonTools.displayFolder(My.Component.ApplicationManager.Application.ActiveExplorer.CurrentFolder)
 
             _result = My.Component.Init.FinalTasks
+            If _result.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "Init")
+                Return _result
+            End If
         Catch ex As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
             Throw
@@ -352,7 +356,11 @@ Class AU7x6116
             ' taskIndex counts every item in the folder, not only deleted ones. Each deleted
             ' task therefore gets a different name suffix.
             Dim taskIndex As Integer = 0
-            For Each item As Object In folder.Items
+            Dim folderItems As New List(Of Object)
+            For Each folderItem As Object In folder.Items
+                folderItems.Add(folderItem)
+            Next
+            For Each item As Object In folderItems
                 taskIndex += 1
                 currentTask = DirectCast(item, TaskItem)
                 If listTask.Exists(AddressOf equalItem) Then
@@ -366,7 +374,11 @@ Class AU7x6116
             ' inspector, such as one that was never saved to the folder, has its window closed
             ' without saving.
             listTask = getListOfNewTask()
-            For Each currentInspector As Object In My.Component.ApplicationManager.Application.Inspectors
+            Dim openInspectors As New List(Of Object)
+            For Each openInspector As Object In My.Component.ApplicationManager.Application.Inspectors
+                openInspectors.Add(openInspector)
+            Next
+            For Each currentInspector As Object In openInspectors
                 If TypeOf (currentInspector.CurrentItem) Is TaskItem Then
                     currentTask = DirectCast(currentInspector.CurrentItem, TaskItem)
                     If listTask.Exists(AddressOf equalItem) Then currentInspector.Close(OlInspectorClose.olDiscard)

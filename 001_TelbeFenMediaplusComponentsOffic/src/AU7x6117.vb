@@ -231,7 +231,9 @@ Friend Class AU7x6117
             'Supprimer toutes les taches avec la propriety JALRALOR
             mapiFolder = DirectCast((DirectCast(My.Component.ApplicationManager.Application, OutlookInterop._Application)).GetNamespace("MAPI"), OutlookInterop._NameSpace).GetDefaultFolder(OutlookInterop.OlDefaultFolders.olFolderTasks)
             Dim numTask As Integer = 0
-            For Each task In mapiFolder.Items
+            Dim taskItems As OutlookInterop.Items = mapiFolder.Items
+            For indexTask As Integer = taskItems.Count To 1 Step -1
+                task = DirectCast(taskItems(indexTask), OutlookInterop.TaskItem)
                 numTask = numTask + 1
                 If Not DirectCast(task, OutlookInterop._TaskItem).UserProperties("JALRALOR") Is Nothing Then
                     ' An open window is closed with olDiscard before deletion, so its unsaved
@@ -270,7 +272,9 @@ Friend Class AU7x6117
             mapiFolder = DirectCast((DirectCast(My.Component.ApplicationManager.Application, OutlookInterop._Application)).GetNamespace("MAPI"), OutlookInterop._NameSpace).GetDefaultFolder(OutlookInterop.OlDefaultFolders.olFolderNotes)
             Dim numNote As Integer = 0
             Dim note As OutlookInterop.NoteItem = Nothing
-            For Each note In mapiFolder.Items
+            Dim noteItems As OutlookInterop.Items = mapiFolder.Items
+            For indexNote As Integer = noteItems.Count To 1 Step -1
+                note = DirectCast(noteItems(indexNote), OutlookInterop.NoteItem)
                 numNote = numNote + 1
                 ' Or does not short-circuit, so the body is read even for tagged notes. The
                 ' body match ignores case and surrounding spaces.
@@ -581,21 +585,21 @@ Friend Class AU7x6117
             Next
 
         Catch ex As WindowsApplicationException
-            TraceHelp.DebutTrace(Me.GetType().ToString, "getListOfNewNote")
+            TraceHelp.FinTrace(Me.GetType().ToString, "getListOfNewNote")
             Throw
         Catch ex As Exception
             Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase du getListOfNewNote de la classe : " & Me.GetType().ToString(), ex)
 
             wae.ErrorNumber = enuExceptionNumber.AU7x6117_getListOfNewNote_Error
             Trace.TraceError("Error : " & wae.ToString)
-            TraceHelp.DebutTrace(Me.GetType().ToString, "getListOfNewNote")
+            TraceHelp.FinTrace(Me.GetType().ToString, "getListOfNewNote")
             Throw wae
         Finally
 
             mapiFolder = Nothing
             note = Nothing
         End Try
-        TraceHelp.DebutTrace(Me.GetType().ToString, "getListOfNewNote")
+        TraceHelp.FinTrace(Me.GetType().ToString, "getListOfNewNote")
         Return actualList
     End Function
 

@@ -369,7 +369,7 @@ Friend Class AU7x6118
 
                 ' DirectCast throws if the tagged item is not a ContactItem. That error is then
                 ' reported as AU7x6118_PreTest_Error.
-                oCurrentContact = DirectCast(jalralorManager.getObjectTaggedFromFolder("contact_" & j.ToString, jalralorFolder), ContactItem)
+                oCurrentContact = DirectCast(jalralorManager.getObjectTaggedFromFolder("contact-" & j.ToString, jalralorFolder), ContactItem)
 
                 If Not My.Component.PreTest.isCorrectContact(oCurrentContact, False) Then
                     With mContent

@@ -1,4 +1,5 @@
 Imports Microsoft.Office.Interop.Outlook
+Imports System.Linq
 
 Imports TelbeFen.Mediaplus.Components.Office.V2013.Outlook.AssignedUnits.Tools
 Imports TelbeFen.Mediaplus.Client.Plugin.Base.Component
@@ -325,7 +326,7 @@ Friend Class AU7x6203
 			' removed after grading are taken into account.
 			listFinalFolder = getListOfNewFolder()
 
-			For Each singleFolder As Object In parentFolder.Folders
+			For Each singleFolder As Object In parentFolder.Folders.Cast(Of Object)().ToList()
 
 				' Sets the folder that equalItem compares against; Exists would otherwise test
 				' the last folder left by getListOfNewFolder.

@@ -511,6 +511,7 @@ Friend Class AU7x6204
             Next
 
         Catch exc As System.Exception
+            System.Diagnostics.Trace.TraceError("Error : " + exc.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "deleteFolderSearch")
 
         End Try

@@ -1,3 +1,4 @@
+Imports System.Linq
 Imports OutlookInterop = Microsoft.Office.Interop.Outlook
 Imports TelbeFen.Common.Exceptions
 Imports TelbeFen.Mediaplus.Components.Office.V2013.Outlook.AssignedUnits.Tools
@@ -146,7 +147,7 @@ Friend Class AU7x6207
             jalralorManager.createJalralorItems(jalralorFolder, Paths)
 
             ' Delete old jalralor folder in inbox
-            For Each folder As OutlookInterop.MAPIFolder In My.Component.ApplicationManager.Application.GetNamespace("MAPI").GetDefaultFolder(OutlookInterop.OlDefaultFolders.olFolderInbox).Folders
+            For Each folder As OutlookInterop.MAPIFolder In My.Component.ApplicationManager.Application.GetNamespace("MAPI").GetDefaultFolder(OutlookInterop.OlDefaultFolders.olFolderInbox).Folders.Cast(Of OutlookInterop.MAPIFolder)().ToList()
                 ' Removes folders left by an earlier run before the Add below creates the
                 ' folder again. A folder is removed if it matches var_folder_name ignoring
                 ' case, or is named "JALRALOR1" with exact case, which is the name

@@ -485,20 +485,20 @@ Friend Class AU7x6211
 
             ' Suppression du répertoire existant 
             If System.IO.Directory.Exists(pathJALRALOR_x0020_JALRALOR_FOLDER) Then
-                ' Only top-level files are removed. Directory.Delete is not recursive, so a
-                ' remaining subfolder makes it throw. The catch below then skips every later
+                ' Top-level files are removed, then the folder is deleted with its subfolders.
+                ' A locked file still makes it throw. The catch below then skips every later
                 ' deletion in this method.
                 For Each pf In System.IO.Directory.GetFiles(pathJALRALOR_x0020_JALRALOR_FOLDER)
                     System.IO.File.Delete(pf)
                 Next
-                System.IO.Directory.Delete(pathJALRALOR_x0020_JALRALOR_FOLDER)
+                System.IO.Directory.Delete(pathJALRALOR_x0020_JALRALOR_FOLDER, True)
             End If
 
             If System.IO.Directory.Exists(pathJalralorFolder) Then
                 For Each pf In System.IO.Directory.GetFiles(pathJalralorFolder)
                     System.IO.File.Delete(pf)
                 Next
-                System.IO.Directory.Delete(pathJalralorFolder)
+                System.IO.Directory.Delete(pathJalralorFolder, True)
             End If
 
             '------------------------------------------------
@@ -539,6 +539,7 @@ Friend Class AU7x6211
         ' Reads the per-user Office 15.0 (2013) key read-only. If the key or the "Signatures"
         ' value is absent, the default folder name "Signatures" is returned.
         registrymanager = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\15.0\Common\General", False)
+        Try
 
         If registrymanager IsNot Nothing Then
             If registrymanager.GetValue("Signatures") IsNot Nothing Then
@@ -549,6 +550,11 @@ Friend Class AU7x6211
                 Return "Signatures"
             End If
         End If
+        Finally
+            If registrymanager IsNot Nothing Then
+                registrymanager.Close()
+            End If
+        End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString, "getSignatureFolderName")
         Return "Signatures"

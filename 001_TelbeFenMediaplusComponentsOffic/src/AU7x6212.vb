@@ -688,6 +688,7 @@ Friend Class AU7x6212 : Inherits AssignedUnitModel
                 ' MRU : suppression des entrées des utilisateurs
                 'Suppression de la clé modelun dans le registre
                 commonTools.deleteMruValues(commonTools.getMruRegKey(), Tools.Common.eMruType.moveFolderMRU)
+                os.Close()
             End If
         End If
         TraceHelp.FinTrace(Me.GetType().ToString(), "saveRegistryKey")
@@ -704,7 +705,7 @@ Friend Class AU7x6212 : Inherits AssignedUnitModel
         If userParameters.namespaces IsNot Nothing Then
             os = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\15.0\Outlook\Office Explorer", True)
             If os Is Nothing Then
-                Registry.CurrentUser.CreateSubKey("Software\Microsoft\Office\15.0\Outlook\Office Explorer")
+                Registry.CurrentUser.CreateSubKey("Software\Microsoft\Office\15.0\Outlook\Office Explorer").Close()
                 os = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\15.0\Outlook\Office Explorer", True)
             End If
             os.SetValue("Namespaces", userParameters.namespaces, RegistryValueKind.Binary)
@@ -717,7 +718,7 @@ Friend Class AU7x6212 : Inherits AssignedUnitModel
     Private Sub closeObject(ByVal item As Object)
         TraceHelp.DebutTrace("Common", "closeObject")
         Try
-            item.GetType().InvokeMember("close", System.Reflection.BindingFlags.InvokeMethod, Nothing, item, New Object() {})
+            item.GetType().InvokeMember("close", System.Reflection.BindingFlags.InvokeMethod, Nothing, item, New Object() {Outl.OlInspectorClose.olDiscard})
         Catch ex As Exception
             TraceHelp.FinTrace("Common", "closeObject")
         End Try

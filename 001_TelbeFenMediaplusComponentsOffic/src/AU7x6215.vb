@@ -281,6 +281,7 @@ Friend Class AU7x6215
                 jalralorManager.deleteCompleteItems(maquetteFolder)
                 ' When the folder already exists, it is emptied and kept, and its ID is stored in
                 ' place of a new folder's ID.
+                initFolder = maquetteFolder
                 initFolderId = maquetteFolder.EntryID
 
             End If

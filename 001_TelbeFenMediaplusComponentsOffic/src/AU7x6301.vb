@@ -93,18 +93,18 @@ Friend Class AU7x6301
             ready = My.Component.PreInit.InitAU(Me.Resources)
             ' Each step returns its ReadyState at once unless it is OK. Every later step can
             ' therefore rely on all earlier ones having passed.
-            If ready.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then Return ready
+            If ready.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit") : Return ready
 
             '### test si l'application Outlook existe
             'vérifier si l'application  Outlook existe et récupérer les chemins 
             ready = My.Component.PreInit.IsValidApplication()
-            If ready.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then Return ready
+            If ready.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit") : Return ready
 
             'verifier si une boîte de dialogue est ouverte
             ready = My.Component.PreInit.IsDialogBoxClosed()
             ' Registry values are saved just below, only once the application and dialog
             ' checks pass. A return before this point has nothing saved.
-            If ready.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then Return ready
+            If ready.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit") : Return ready
 
             '## Sauvegarder l'état inital de l'utilisateur 
             'Sauvegarder Les valeurs modifiées durant l'execution de l'AU
@@ -113,14 +113,14 @@ Friend Class AU7x6301
             'Tâches communes à passer au niveau de la phase de preinit
             'ENTRANT :  L'app et ses chemins 
             ready = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Paths)
-            If ready.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then Return ready
+            If ready.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit") : Return ready
 
             'verifier que le compte utilisé est le bon
             'ENTRANT : application qui doit être active 
             ready = My.Component.PreInit.isCorrectAccount()
             ' The user parameters saved below, after this check, are the ones RestoreParamUser
             ' puts back in TestComplete.
-            If ready.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then Return ready
+            If ready.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit") : Return ready
 
             '## Préparations 
             'sauvegarder les parametres de l'utilisateur modifiés et enregistrer les dans la classe userParameters
@@ -284,22 +284,22 @@ Friend Class AU7x6301
 
             'tâches communes du pretest
             ready = My.Component.PreTest.CommonTasks()
-            If ready.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then Return ready
+            If ready.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest") : Return ready
 
             '##avoir un explorer 
             ready = My.Component.PreTest.hasExplorer()
-            If ready.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then Return ready
+            If ready.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest") : Return ready
             My.Component.ApplicationManager.Activate(False)
 
             ' vérifier l'existence de l'explorer actif 
             ready = My.Component.PreTest.hasCorrectExplorer(My.Component.ApplicationManager.Application.ActiveExplorer, Microsoft.Office.Interop.Outlook.OlItemType.olAppointmentItem)
-            If ready.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then Return ready
+            If ready.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest") : Return ready
 
             'vérifier que la vue courante est bien la vue active 
             ready = My.Component.PreTest.isCurrentViewActive("JALRALOR", Microsoft.Office.Interop.Outlook.OlViewType.olCalendarView, My.Component.ApplicationManager.Application.ActiveExplorer.CurrentFolder)
             ' Fails unless the current folder's view is a calendar view named JALRALOR.
             ' TestComplete later removes that view from the default calendar folder.
-            If ready.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then Return ready
+            If ready.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.OK Then Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest") : Return ready
 
             '#Taches finales 
             ready = My.Component.PreTest.FinalTasks()
@@ -381,6 +381,7 @@ Friend Class AU7x6301
                     'restorer les elements modifiés par l'utilisateur 
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
+                Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return ready
             End If
 
@@ -397,7 +398,9 @@ Friend Class AU7x6301
 
             Dim Cpt As Integer = 0
 
-            For Each item As Object In objOutlookApp.Items
+            Dim calendarItems As Microsoft.Office.Interop.Outlook.Items = objOutlookApp.Items
+            For i As Integer = calendarItems.Count To 1 Step -1
+                Dim item As Object = calendarItems.Item(i)
                 Cpt += 1
                 'on a deux liste, une ancienne et nouvelle et on compare entre le precendendete
                 currentAppointment = item

@@ -337,6 +337,7 @@ Friend Class AU7x6303
             appointment.Save()
             appointment.Recipients.ResolveAll()
             appointment.Save()
+            entryId = appointment.EntryID
 
             ' some test to check if you can call a test
 

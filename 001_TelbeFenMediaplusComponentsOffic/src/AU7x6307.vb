@@ -564,7 +564,7 @@ Friend Class AU7x6307
 
             ' count is the 1-based position among all items in the folder, not only lists, and
             ' it names each deletion. The third item gives "JALRALORDelDistList3".
-            For Each item As Object In distributionFolder.Items
+            For Each item As Object In distributionFolder.Items.Cast(Of Object)().ToList()
                 count += 1
                 If TypeOf item Is DistListItem Then
                     currentDistList = CType(item, DistListItem)
@@ -580,7 +580,7 @@ Friend Class AU7x6307
 
             If exerciceFolder IsNot Nothing Then
                 count = 0
-                For Each item As Object In exerciceFolder.Items
+                For Each item As Object In exerciceFolder.Items.Cast(Of Object)().ToList()
 
                     count += 1
 

@@ -671,7 +671,7 @@ Friend Class AU7x6308
 
                     ' A group-by element with no field child counts as not grouped.
                     If mynode.ChildNodes(0).ChildNodes.Count > 0 Then
-                        If mynode.ChildNodes(0).ChildNodes(0).Name.ToLower = R.AuResources.GetStringValue("var_CategoryField_Name").ToLower Then
+                        If mynode.ChildNodes(0).ChildNodes(0).InnerText.ToLower <> R.AuResources.GetStringValue("var_CategoryField_Name").ToLower Then
                             TraceHelp.FinTrace(Me.GetType.ToString, "IsGroupByCategory")
                             Return False
                         End If

@@ -154,8 +154,8 @@ Friend Class AU7x6401
 
 			' Deleting from the Deleted Items folder removes the mails permanently, so the
 			' learner starts with only the sample items created next.
-			For Each mail In listMailDeleted
-				mail.delete()
+			For i As Integer = listMailDeleted.Count To 1 Step -1
+				listMailDeleted.Item(i).Delete()
 			Next
 
 			' Sample items are added only after the old matches are gone, so every matching
@@ -180,6 +180,10 @@ Friend Class AU7x6401
 			common.displayFolder(My.Component.ApplicationManager.Application().ActiveExplorer.CurrentFolder())
 
 			retour = My.Component.Init.FinalTasks()
+			If retour.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+				TraceHelp.FinTrace(Me.GetType.ToString, "Init")
+				Return retour
+			End If
 
 		Catch ex As WindowsApplicationException
 			TraceHelp.FinTrace(Me.GetType.ToString, "Init")
@@ -310,7 +314,7 @@ Friend Class AU7x6401
 
 			listMailDeleted = folderDelete.Items.Restrict(filterMail)
 			' Only the first match is read; the count alone decides that step one is not done.
-			If (listMailDeleted.Count <> 0) Then mailDeleted = listMailDeleted.Item(1)
+			If (listMailDeleted.Count <> 0) Then mailDeleted = listMailDeleted.Item(1) Else mailDeleted = Nothing
 			modele = jalralorManager.getObjectTaggedFromFolder("mail-3", folderNonUrgent)
 
 			' Scoring is all or nothing: 0 if any mail from the exercise sender is still in

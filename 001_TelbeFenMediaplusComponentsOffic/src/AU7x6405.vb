@@ -235,7 +235,7 @@ Friend Class AU7x6405
             newMail.GetInspector.Activate()
             ' This is the baseline for getMailModified. Any exact string difference counts as a
             ' change, including a whitespace-only edit.
-            initBodyMail = mailItem.Body
+            initBodyMail = newMail.Body
 
             ' The files copied by Init are removed here, after createJalralorItems has built the
             ' items from Paths.

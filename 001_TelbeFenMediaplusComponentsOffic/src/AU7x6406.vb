@@ -607,7 +607,12 @@ Friend Class AU7x6406 : Inherits AssignedUnitModel
 
             listMail = getListOfNewMails()
 
+            Dim openInspectors As New List(Of Microsoft.Office.Interop.Outlook.Inspector)
             For Each insp In ApplicationManager.Application.Inspectors
+                openInspectors.Add(insp)
+            Next
+
+            For Each insp In openInspectors
                 ' Only mail inspectors reported as open are examined. currentMail is set on each
                 ' pass for the equalItem predicate.
                 If TypeOf insp.CurrentItem Is Microsoft.Office.Interop.Outlook.MailItem AndAlso common.isInspectorOpened(insp) Then

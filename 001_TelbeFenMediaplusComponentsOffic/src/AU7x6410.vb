@@ -697,6 +697,7 @@ Friend Class AU7x6410
             Dim mailModel As MailItem
             For i As Integer = 1 To 4
                 Dim startInfo As New ProcessStartInfo
+                Dim found As Boolean = False
 
                 startInfo.FileName = Path.Combine(paths.SourceFilePath, "410-" & i.ToString & ".msg")
                 startInfo.WindowStyle = ProcessWindowStyle.Normal
@@ -711,6 +712,7 @@ Friend Class AU7x6410
                             If TypeOf (My.Component.ApplicationManager.Application.ActiveInspector.CurrentItem) Is MailItem Then
 
                                 If CType(My.Component.ApplicationManager.Application.ActiveInspector.CurrentItem, MailItem).Subject.ToLower.Contains(My.Component.Resources.AuResources.GetStringValue("Subject").ToLower) Then
+                                    found = True
                                     Exit For
                                 End If
                             End If
@@ -725,8 +727,10 @@ Friend Class AU7x6410
 
                 Next
 
-                ' After the wait, whatever inspector is active is used, whether or not the
-                ' subject matched.
+                ' After the wait, the active inspector is used only if the subject matched.
+                If Not found Then
+                    Throw New Exception("Le message 410-" & i.ToString & " n'a pas été ouvert dans le délai imparti")
+                End If
                 mailModel = CType(My.Component.ApplicationManager.Application.ActiveInspector().CurrentItem, MailItem)
 
                 If i <= 2 Then

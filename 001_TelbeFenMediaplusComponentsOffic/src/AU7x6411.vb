@@ -509,6 +509,7 @@ Friend Class AU7x6411
                 For Each item In jalralorExercizeFolder.Items
                     If (TypeOf item Is OutlookInterop.ContactItem) Then
                         CType(item, OutlookInterop.ContactItem).Categories = String.Empty
+                        CType(item, OutlookInterop.ContactItem).Save()
                     End If
                 Next
                 jalralorExercizeFolder = Nothing

@@ -394,7 +394,8 @@ Friend Class AU7x6413
             Dim taskIdx As Integer
             ' idx counts every item in the folder, not only deleted ones, so each deletion tag
             ' suffix is unique.
-            For Each ji As Object In journalFolder.Items
+            For itemPos As Integer = journalFolder.Items.Count To 1 Step -1
+                Dim ji As Object = journalFolder.Items(itemPos)
                 idx = idx + 1
                 currentJournalItem = CType(ji, OutlookInterop.JournalItem)
                 If colJournalItem.Exists(AddressOf equalItem) Then
@@ -441,11 +442,12 @@ Friend Class AU7x6413
             journalFolder = ApplicationManager.Application.GetNamespace("MAPI").GetDefaultFolder(OutlookInterop.OlDefaultFolders.olFolderTasks)
 
             taskIdx = 0
-            For Each taskItem In journalFolder.Items
+            For taskPos As Integer = journalFolder.Items.Count To 1 Step -1
+                taskItem = CType(journalFolder.Items(taskPos), OutlookInterop.TaskItem)
                 taskIdx = taskIdx + 1
                 ' This match ignores case, unlike the exact Restrict filter used on Drafts.
                 If taskItem.Subject.ToLower = My.Component.Resources.AuResources.GetStringValue("subject_task").ToLower Then
-                    jalralorManager.deleteCompleteItem(taskItem, "JALRALORDelTask" & idx.ToString())
+                    jalralorManager.deleteCompleteItem(taskItem, "JALRALORDelTask" & taskIdx.ToString())
                 End If
             Next
 

@@ -76,7 +76,10 @@ Class AU7x688009
             Dim state = My.Component.PreInit.initAU(Resources)
             ' A non-Ok state from resource setup is returned as is. The file check and the
             ' container are then skipped.
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return state
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
+                Return state
+            End If
 
             ' The container path is the animated units base URI, then the reference folder,
             ' then the container file name. Init builds the same path again, so the two must

@@ -375,9 +375,8 @@ Friend NotInheritable Class ApplicationManager
 
             outlookApp = New Microsoft.Office.Interop.Outlook.ApplicationClass()
 
-            ' After the client is created the total is taken again. If no process is running with
-            ' that total (for example 1200 + 3400 = 4600), the Id taken before creation is used
-            ' instead.
+            ' After the client is created the Id is taken again. If no process is running with
+            ' that Id, the Id taken before creation is used instead.
             processID = GetTotalProcessID(processName)
             If getProc(processID) Is Nothing Then
                 processID = totalInitialProcessID
@@ -404,9 +403,9 @@ Friend NotInheritable Class ApplicationManager
     End Sub
 
     ''' <summary>
-    ''' Adds the Ids of every process with this name in the current session rather than picking one.
-    ''' With one process (Id 1200) it returns 1200, with none it returns 0, and with two (1200 and
-    ''' 3400) it returns 4600, which is usually not a live process Id.
+    ''' Returns the Id of the first process with this name in the current session. With one
+    ''' process (Id 1200) it returns 1200, with none it returns 0, and with two (1200 and 3400) it
+    ''' returns the Id of the first one found.
     ''' </summary>
     Private Shared Function GetTotalProcessID(ByVal processName As String) As Integer
         Trace.WriteLine("DEBUT function GetTotalProcessID")
@@ -419,7 +418,8 @@ Friend NotInheritable Class ApplicationManager
         arrFindProcess = Array.FindAll(Of Process)(arrProcess, AddressOf findProcess)
 
         For Each proc As Process In arrFindProcess
-            processId += proc.Id
+            processId = proc.Id
+            Exit For
         Next
 
         Trace.WriteLine("FIN function GetTotalProcessID")
@@ -502,7 +502,7 @@ Friend NotInheritable Class ApplicationManager
             processID = GetTotalProcessID(processName)
 
             ' Replaces the shared outlookProcess as a side effect, and sets it to Nothing when no
-            ' process is found. If the summed Id is not a running process, GetProcessById throws
+            ' process is found. If that Id is no longer a running process, GetProcessById throws
             ' and the error is wrapped.
             If processID > 0 Then
                 outlookProcess = Process.GetProcessById(processID)

@@ -211,7 +211,9 @@ Namespace My.Component
             Try
                 ' Ligne ajouté pour passer en fulltext sur Office 2010 
                 ' Pour assurer le comportement identique entre Office 2007 et Office 2010
-                If Microsoft.Win32.Registry.CurrentUser.OpenSubKey(cnWinSearchKey, False) Is Nothing Then
+                rkRegistrationKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(cnWinSearchKey, False)
+                If Not rkRegistrationKey Is Nothing Then rkRegistrationKey.Close()
+                If rkRegistrationKey Is Nothing Then
                     ' This branch runs only when the Windows Search key is absent. The Outlook
                     ' options key is opened writable, and PONT_STRING is written only when it has
                     ' no value yet. quickSearch = True then records that the value was written

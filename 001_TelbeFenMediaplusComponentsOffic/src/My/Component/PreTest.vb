@@ -401,6 +401,7 @@ Namespace My.Component
                 Trace.TraceError("Error : " & wae.ToString)
                 AssignedUnits.Tools.TraceHelp.FinTrace("PreTest", "isCorrectMail")
                 wae.ErrorNumber = enuExceptionNumber.PreTest_isCorrectMail_Error
+                Throw wae
             End Try
             AssignedUnits.Tools.TraceHelp.FinTrace("PreTest", "isCorrectMail")
             Return True
@@ -746,6 +747,7 @@ Namespace My.Component
                 Trace.TraceError("Error : " & wae.ToString)
                 AssignedUnits.Tools.TraceHelp.FinTrace("PreTest", "isCorrectContact")
                 wae.ErrorNumber = enuExceptionNumber.PreTest_isCorrectContact_Error
+                Throw wae
             End Try
             AssignedUnits.Tools.TraceHelp.FinTrace("PreTest", "isCorrectContact")
             Return True

@@ -248,6 +248,8 @@ Friend NotInheritable Class TestComplete
             ''' <remarks>recuperer l'extension afin de ne conserver que la racine du doc</remarks>
             If sNameWindow.IndexOf(".") <> -1 Then
                 intExtension = sNameWindow.IndexOf(".")
+            Else
+                intExtension = sNameWindow.Length
             End If
 
             ''' <remarks>verifier si la pj est bien un document msword ou msexcel</remarks>

@@ -42,12 +42,16 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2013.Outlook.Component
             ' The key is opened read-only and never written.
             RegKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\15.0\Common\General", False)
 
-            If RegKey.GetValue("UserTemplates") Is Nothing Then
-                PathKey = RegKey.GetValue("Templates", 0).ToString
-                Return IO.Path.Combine(IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData).ToString, "Microsoft").ToString, PathKey).ToString
-            Else
-                Return RegKey.GetValue("UserTemplates").ToString
-            End If
+            Try
+                If RegKey Is Nothing OrElse RegKey.GetValue("UserTemplates") Is Nothing Then
+                    If RegKey IsNot Nothing Then PathKey = RegKey.GetValue("Templates", String.Empty).ToString
+                    Return IO.Path.Combine(IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData).ToString, "Microsoft").ToString, PathKey).ToString
+                Else
+                    Return RegKey.GetValue("UserTemplates").ToString
+                End If
+            Finally
+                If RegKey IsNot Nothing Then RegKey.Close()
+            End Try
 
         End Function
 

@@ -144,8 +144,11 @@ Namespace Tools
             If Not RegKey Is Nothing Then
                 If RegKey.GetValue("DefaultProfile") IsNot Nothing Then
 
-                    Return RegKey.GetValue("DefaultProfile").ToString
+                    Dim ProfileName As String = RegKey.GetValue("DefaultProfile").ToString
+                    RegKey.Close()
+                    Return ProfileName
                 Else
+                    RegKey.Close()
                     Return Nothing
 
                 End If
@@ -316,7 +319,7 @@ Namespace Tools
                 If explorer.CurrentFolder IsNot Nothing Then
                     ' The value 0 means no default folder type was saved.
                     If userParameters.currentDefaultFolderType <> getCurrentDefaultFolder(explorer.CurrentFolder) AndAlso userParameters.currentDefaultFolderType <> 0 Then
-                        My.Component.ApplicationManager.Application.GetNamespace("MAPI").GetDefaultFolder(userParameters.currentDefaultFolderType)
+                        explorer.CurrentFolder = My.Component.ApplicationManager.Application.GetNamespace("MAPI").GetDefaultFolder(userParameters.currentDefaultFolderType)
                     End If
 
                     view = getView(explorer.CurrentFolder, userParameters.currentViewName)
@@ -558,7 +561,7 @@ Namespace Tools
                                         Dim eStrAppliExplorerName As String = IO.Path.GetFileNameWithoutExtension(eappliShell.FullName).ToLower
 
 
-                                        If eStrAppliExplorerName = "explorer" Then
+                                        If eStrAppliExplorerName = "explorer" AndAlso Not String.IsNullOrEmpty(eappliShell.LocationURL) Then
                                             ' Tester si le chemin de l'application en cours est conforme au chemin de l'explorateur ouvert
                                             If New Uri(eappliShell.LocationURL).AbsoluteUri.ToLower = New Uri(dirInfo.FullName).AbsoluteUri.ToLower Then
                                                 eappliShell.Quit()
@@ -719,6 +722,7 @@ Namespace Tools
             Dim DataSubKeyMRA As String = "0a0d020000000000c000000000000046"
             Dim CurrentProfile As String = ""
             Dim MyRegKey As RegistryKey = Nothing
+            Dim ParentKey As RegistryKey = Nothing
 
             TraceHelp.DebutTrace(Me.GetType.ToString, "getMruRegKey")
 
@@ -734,27 +738,33 @@ Namespace Tools
                 If MyRegKey.GetValue(KeyValue) IsNot Nothing Then
 
                     CurrentProfile = MyRegKey.GetValue(KeyValue).ToString
+                    ParentKey = MyRegKey
                     If Environment.OSVersion.Version.Major = 6 And Environment.OSVersion.Version.Minor > 1 Then
 
 
                         ' Under the Office key the profiles sit in a "Profiles" subkey. Under the
                         ' Windows Messaging Subsystem key the profile name is a direct child.
-                        MyRegKey = MyRegKey.OpenSubKey("Profiles\" & CurrentProfile, True)
+                        MyRegKey = ParentKey.OpenSubKey("Profiles\" & CurrentProfile, True)
                     Else
-                        MyRegKey = MyRegKey.OpenSubKey(CurrentProfile, True)
+                        MyRegKey = ParentKey.OpenSubKey(CurrentProfile, True)
                     End If
+                    ParentKey.Close()
 
                     If Not (MyRegKey Is Nothing) Then
 
                         ' The MRU data lives in this fixed subkey of the profile. It is opened
                         ' writable, so the caller can set and delete values and must close it.
                         ' restoreMruValues closes it.
-                        MyRegKey = MyRegKey.OpenSubKey(DataSubKeyMRA, True)
+                        ParentKey = MyRegKey
+                        MyRegKey = ParentKey.OpenSubKey(DataSubKeyMRA, True)
+                        ParentKey.Close()
                         If (Not (MyRegKey Is Nothing)) Then
 
                             Return MyRegKey
                         End If
                     End If
+                Else
+                    MyRegKey.Close()
                 End If
             End If
 

@@ -660,7 +660,7 @@ Namespace Tools
 
                 contact.UserProperties.Add(itemName, MsOutlook.OlUserPropertyType.olText)
 
-                contact.Move(folder)
+                contact = CType(contact.Move(folder), MsOutlook.ContactItem)
                 contact.Save()
 
             Catch ex As WindowsApplicationException
@@ -814,7 +814,8 @@ Namespace Tools
             TraceHelp.DebutTrace("JalralorFolderManager", "closeAllJalralorWindows")
             Try
 
-                For Each inspector As MsOutlook.Inspector In My.Component.ApplicationManager.Application.Inspectors
+                For idx As Integer = My.Component.ApplicationManager.Application.Inspectors.Count To 1 Step -1
+                    Dim inspector As MsOutlook.Inspector = My.Component.ApplicationManager.Application.Inspectors(idx)
 
                     ' Or, not OrElse: both checks always run.
                     If isInspectorJalralorTagged(inspector) = True Or isInspectorFromJalralorFolder(inspector) = True Then
@@ -841,6 +842,7 @@ Namespace Tools
 
             Catch ex As Exception
                 TraceHelp.FinTrace("JalralorFolderManager", "closeAllJalralorWindows")
+                Return
             End Try
 
 
@@ -960,8 +962,8 @@ Namespace Tools
                 If Not userProperties Is Nothing Then
 
                     For Each userProperty In userProperties
-                        If userProperty.Name.Length >= 3 Then ' cas des classes jalralor: enimail enicontact
-                            If userProperty.Name.Substring(0, 3) = "JALRALOR" Then
+                        If userProperty.Name.Length >= 8 Then ' cas des classes jalralor: enimail enicontact
+                            If userProperty.Name.Substring(0, 8) = "JALRALOR" Then
                                 Return True
                             End If
                         End If
@@ -1244,7 +1246,8 @@ Namespace Tools
                 If itemsCalendar.Count > 0 Then
                     itemsCalendar.IncludeRecurrences = False
                     itemsCalendar.Sort("[Start]")
-                    For Each itemCalendar In itemsCalendar
+                    For idx As Integer = itemsCalendar.Count To 1 Step -1
+                        itemCalendar = CType(itemsCalendar(idx), MsOutlook.AppointmentItem)
                         ' Est-ce un rendez-vous existant ?
                         If itemCalendar.Subject.ToLower = subjectAppointment.ToLower Then
 
@@ -1263,7 +1266,7 @@ Namespace Tools
                             ' appointment.
                             Threading.Thread.Sleep(100)
                         End If
-                    Next itemCalendar
+                    Next idx
                 End If
 
                 TraceHelp.FinTrace("DialogBox", "deleteAllAppointments")

@@ -40,14 +40,14 @@ Public Class UIManager
     <DllImport("oleacc.dll", CharSet:=CharSet.Auto, SetLastError:=True)> _
     Private Shared Function GetStateText(ByVal lStateBit As UInteger, _
                                             <Out()> ByVal lpszState As StringBuilder, _
-                                            ByVal cchState As Long) As Long
+                                            ByVal cchState As UInteger) As UInteger
     End Function
 
     'Fonction pour recuperer le role textuel d'un controle accessible
     <DllImport("oleacc.dll", CharSet:=CharSet.Auto, SetLastError:=True)> _
     Private Shared Function GetRoleText(ByVal lRole As UInteger, _
                                         <Out()> ByVal lpszRole As StringBuilder, _
-                                        ByVal cchRoleMax As Long) As Long
+                                        ByVal cchRoleMax As UInteger) As UInteger
     End Function
 
     'Enumeration des objets de l'interface utilisateur par nom
@@ -224,7 +224,7 @@ Public Class UIManager
                                 If getAccessibleRoleText(eTypeControl).ToLower = sRoleName.ToLower Then
                                     piogetChildControl = oChild
                                     TraceHelp.FinTrace("UIManager", "getChildinList")
-                                    Exit For
+                                    Exit Sub
                                 End If
                             End If
                             ' The search is depth-first: the first match in child order wins
@@ -233,7 +233,7 @@ Public Class UIManager
                                 getChildinList(getAccessibleChildrenList(oChild), sNameChild, eTypeControl)
                                 If piogetChildControl IsNot Nothing Then
                                     TraceHelp.FinTrace("UIManager", "getChildinList")
-                                    Exit For
+                                    Exit Sub
                                 End If
                             End If
                         End If
@@ -242,10 +242,9 @@ Public Class UIManager
             Catch ex As Exception
                 ' A child that throws is skipped, so one failing element does not end the scan of
                 ' its siblings.
-                TraceHelp.FinTrace("UIManager", "getChildinList")
             End Try
-            TraceHelp.FinTrace("UIManager", "getChildinList")
         Next
+        TraceHelp.FinTrace("UIManager", "getChildinList")
 
     End Sub
 
@@ -370,7 +369,7 @@ Public Class UIManager
                 Else
                     ' A simple element has no object of its own, so the parent holding it is
                     ' returned instead.
-                    If (parent.accName(i) = sName) Then
+                    If (parent.accName(oAccChildList(i)) = sName) Then
                         TraceHelp.FinTrace(Me.GetType().ToString(), "FindAccessibleItem")
                         Return parent
                     End If

@@ -433,13 +433,14 @@ Friend Class AU7x8102
 
             ' The pane is only toggled when it differs from the saved state, so a matching
             ' setting leaves the window untouched.
-            If userParameters.readingPane <> My.Component.ApplicationManager.Application.ActiveExplorer.IsPaneVisible(OlPane.olPreview) Then
+            If userParameters.readingPane <> tmpExp.IsPaneVisible(OlPane.olPreview) Then
                 tmpExp.ShowPane(OlPane.olPreview, userParameters.readingPane)
 
             End If
 
             If tmpDisp Then
                 common.restoreDefaultFolder(userParameters)
+                tmpExp.Close()
             End If
         Catch exAU As WindowsApplicationException
 

@@ -56,7 +56,7 @@ Class AU7x8112
         AU7x8112_PreInit_Error = 74541743
         AU7x8112_Init_Error = 74541744
         AU7x8112_InitComplete_Error = 74541745
-        AU7x8112_PreTest_Error = 74541748
+        AU7x8112_PreTest_Error = 74541746
         AU7x8112_Test_Error = 74541747
         AU7x8112_TestComplete_Error = 74541748
         AU7x8112_isCorrectMailsSelected_Error = 74541742

@@ -460,6 +460,7 @@ Friend Class AU7x8113
             ' The user parameters are restored before any mail or view clean-up, so they are
             ' back even if that clean-up throws.
             My.Component.TestComplete.RestoreParamUser(userParams)
+            Try
 
             'suppression des mails du exeice precedent
             Dim itmRst As Items = My.Component.ApplicationManager.Application.GetNamespace("MAPI").GetDefaultFolder(OlDefaultFolders.olFolderDeletedItems).Items.Restrict("[Subject]='" & My.Component.Resources.AuResources.GetStringValue("mail-3_property_subject") & "' AND [SenderName]='Marc DUVAL'")
@@ -476,9 +477,11 @@ Friend Class AU7x8113
 
             ' suppression de la vue personnalisée de JALRALOR
             jalralorManager.deleteJalralorView(jalralorFolder)
+            Finally
 
             'restaurer le paramétrage 
             My.Component.TestComplete.RestoreRegistryValues(userParams)
+            End Try
 
             ' The registry is restored before FinalTasks, so the saved settings are back
             ' whatever FinalTasks returns.

@@ -439,6 +439,8 @@ Friend Class AU7x8114
                         CType(tmpInspector.CurrentItem, OutlookInterop.AppointmentItem).UserProperties.Add("JALRALOR", OutlookInterop.OlUserPropertyType.olText)
                     End If
                 Next
+                Dim timeNewAppoint, timeNewAppointE As Date
+                Try
                 My.Component.ApplicationManager.Application.ActiveExplorer.CommandBars.ExecuteMso("NewAppointment")
                 ' Gives the new appointment inspector a second to open before the inspectors
                 ' are scanned. If none qualifies, newAppoint stays Nothing and reading Start
@@ -453,18 +455,18 @@ Friend Class AU7x8114
                     End If
                 Next
 
-                Dim timeNewAppoint, timeNewAppointE As Date
-
                 timeNewAppoint = newAppoint.Start
                 timeNewAppointE = newAppoint.End
+                Finally
                 ' Discarded so the probe appointment is never saved to the learner's calendar.
-                newAppoint.Close(OutlookInterop.OlInspectorClose.olDiscard)
+                If newAppoint IsNot Nothing Then newAppoint.Close(OutlookInterop.OlInspectorClose.olDiscard)
 
                 ' Removes the marker from the appointments that were already open, so they are
                 ' left without it after the check.
                 For index As Integer = 0 To issueInspectors.Count - 1
                     CType(issueInspectors.Item(index).CurrentItem, OutlookInterop.AppointmentItem).UserProperties.Item("JALRALOR").Delete()
                 Next
+                End Try
 
                 ' Both the start and the end of the probe appointment must fall on the target
                 ' day. Comparison is by short date string, so the time of day is ignored.

@@ -407,7 +407,7 @@ Friend Class AU7x8115
     Friend Enum enuExceptionNumber As Integer
         AU7x8115_PreInit_Error = 74541764
         AU7x8115_Init_Error = 74541765
-        AU7x8115_InitComplete_Error = 74541768
+        AU7x8115_InitComplete_Error = 74541766
         AU7x8115_PreTest_Error = 74541767
         AU7x8115_Test_Error = 74541768
         AU7x8115_TestComplete_Error = 74541769

@@ -448,7 +448,7 @@ Friend Class AU7x8116
             ' deleteCompleteItem, for example "JALRALORContact0" for the first contact.
             For i As Integer = listContact.Count - 1 To 0 Step -1
 
-                If commonTool.isInspectorOpened(currentContact.GetInspector) Then currentContact.GetInspector.Close(OlInspectorClose.olDiscard)
+                If commonTool.isInspectorOpened(listContact(i).GetInspector) Then listContact(i).GetInspector.Close(OlInspectorClose.olDiscard)
 
                 jalralorManager.deleteCompleteItem(listContact(i), "JALRALORContact" + i.ToString)
 

@@ -277,12 +277,13 @@ Friend Class AU7x8117
             ' after Test ran.
             Me.listTask = getListOfNewTask()
             Dim nombre As Integer = 0
-            For Each item In tasksFolder.Items
+            Dim folderItems As MsOffice.Outlook.Items = tasksFolder.Items
+            For i As Integer = folderItems.Count To 1 Step -1
                 ' The counter advances for every item in the folder, not just the deleted
                 ' ones, so each deletion gets a distinct name suffix, though the numbers can
                 ' have gaps.
                 nombre = nombre + 1
-                Me.currentTask = CType(item, MsOffice.Outlook.TaskItem)
+                Me.currentTask = CType(folderItems.Item(i), MsOffice.Outlook.TaskItem)
                 If Me.listTask.Exists(AddressOf equalItem) Then
                     If commonHelper.isInspectorOpened(Me.currentTask.GetInspector) Then
                         ' Closing with olDiscard drops unsaved edits, so the inspector is

@@ -44,7 +44,7 @@ Friend Class AU7x8118
 
     Friend Enum enuExceptionNumber
         AU7x8118_PreInit_Error = 74541785
-        AU7x8118_Init_Error = 74541788
+        AU7x8118_Init_Error = 74541786
         AU7x8118_InitComplete_Error = 74541787
         AU7x8118_PreTest_Error = 74541788
         AU7x8118_Test_Error = 74541789
@@ -194,7 +194,9 @@ Friend Class AU7x8118
             Dim i As Integer = 0
             ' Deletes marked tasks left by earlier runs. Any open inspector is closed with discard
             ' before the item is deleted. The counter gives each deletion a distinct name.
-            For Each task In inbox.Items
+            Dim taskItems As Items = inbox.Items
+            For idx As Integer = taskItems.Count To 1 Step -1
+                task = DirectCast(taskItems.Item(idx), TaskItem)
                 i += 1
                 If task.UserProperties("JALRALOR") IsNot Nothing Then
                     If commonTools.isInspectorOpened(task.GetInspector) Then task.GetInspector.Close(OlInspectorClose.olDiscard)
@@ -222,7 +224,9 @@ Friend Class AU7x8118
             'delete Note test
             Dim folder As MAPIFolder = DirectCast(DirectCast(My.Component.ApplicationManager.Application, _Application).GetNamespace("MAPI"), _NameSpace).GetDefaultFolder(OlDefaultFolders.olFolderNotes)
             Dim x As Integer = 0
-            For Each notetest As NoteItem In folder.Items
+            Dim noteItems As Items = folder.Items
+            For idx As Integer = noteItems.Count To 1 Step -1
+                Dim notetest As NoteItem = DirectCast(noteItems.Item(idx), NoteItem)
                 x += 1
                 ' Removes notes tagged in an earlier run and any note whose body already equals
                 ' the expected text, ignoring case and surrounding spaces. A leftover note with

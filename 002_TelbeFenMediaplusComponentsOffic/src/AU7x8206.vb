@@ -216,10 +216,11 @@ Friend Class AU7x8206
             ' to the exercise folder through displayFolder.
             jalralorManager.applyFolderView("JALRALOR", My.Component.ApplicationManager.Application.ActiveExplorer.CurrentFolder, Tools.JalralorFolderManager.viewType.messageView, Tools.JalralorFolderManager.sort.byReceivedDate, True)
             commonTools.emptyTheFolder(Paths.Workingfolder)
-            ' The list is created even when offline, so it is empty rather than Nothing. In
+            ' The list is created only when online, so it stays Nothing when offline. In
             ' that case no rules are read or removed.
-            listInitRules = New List(Of String)
+            listInitRules = Nothing
             If commonTools.getAccountConnectionMode = Tools.Common.enuConnectionType.OnLine Then
+                listInitRules = New List(Of String)
                 ' Matching rules that already exist are removed before the snapshot is taken.
                 ' After this, a rule found in Test must be one the learner made, and
                 ' deleteRules will remove it because its name is not in the snapshot.
@@ -361,7 +362,7 @@ Friend Class AU7x8206
             End If
             ' Rules are removed only when online, matching InitComplete, which captured the
             ' rule names only in that mode.
-            If commonTools.getAccountConnectionMode = Tools.Common.enuConnectionType.OnLine Then
+            If commonTools.getAccountConnectionMode = Tools.Common.enuConnectionType.OnLine AndAlso listInitRules IsNot Nothing Then
                 deleteRules()
             End If
             ' If the stored ID no longer resolves, oFolder stays Nothing and folder cleanup is

@@ -241,7 +241,9 @@ Friend Class AU7x8207
             jalralorManager.createJalralorItems(jalralorFolder, Paths)
 
             ' deleting the item if it exists
-            For Each item As Microsoft.Office.Interop.Outlook.MAPIFolder In ApplicationManager.Application.GetNamespace("MAPI").GetDefaultFolder(MSOutlook.OlDefaultFolders.olFolderInbox).Folders
+            Dim inboxFolders As MSOutlook.Folders = ApplicationManager.Application.GetNamespace("MAPI").GetDefaultFolder(MSOutlook.OlDefaultFolders.olFolderInbox).Folders
+            For i As Integer = inboxFolders.Count To 1 Step -1
+                Dim item As Microsoft.Office.Interop.Outlook.MAPIFolder = inboxFolders.Item(i)
                 If item.Name.ToLower = AuResources.GetStringValue("var_text").ToLower Or item.Name = "JALRALOR_" + ApplicationManager.Application.GetNamespace("MAPI").GetDefaultFolder(MSOutlook.OlDefaultFolders.olFolderDeletedItems).Name Then
 
                     jalralorManager.deleteCompleteFolder(item)

@@ -471,17 +471,16 @@ Friend Class AU7x8211
                 For Each fileName As String In files
                     File.Delete(fileName)
                 Next
-                ' Directory.Delete without the recursive flag needs an empty folder. Only
-                ' top-level files are removed above, so a subfolder makes it throw, and that error
-                ' is caught below.
-                Directory.Delete(signatureFolderStandard)
+                ' Directory.Delete with the recursive flag also removes any subfolder left
+                ' inside.
+                Directory.Delete(signatureFolderStandard, True)
             End If
             If Directory.Exists(signatureFolderFR) Then
                 Dim files As String() = Directory.GetFiles(signatureFolderFR)
                 For Each fileName As String In files
                     File.Delete(fileName)
                 Next
-                Directory.Delete(signatureFolderFR)
+                Directory.Delete(signatureFolderFR, True)
             End If
             ' The loose JALRALOR files are removed in every listed extension, whichever ones are
             ' present.

@@ -142,6 +142,9 @@ Friend Class AU7x8301
             ' The trainee starts in a maximised Calendar explorer.
             common.displayExplorer(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderCalendar, Microsoft.Office.Interop.Outlook.OlWindowState.olMaximized)
 
+            ' Appointments created after this moment count as new.
+            dateInit = Date.Now
+
             state = My.Component.PreInit.FinalTasks()
             If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
@@ -368,9 +371,15 @@ Friend Class AU7x8301
 
             Dim i As Integer = 0
 
+            ' The folder items are copied first, so deleting does not disturb the enumeration.
+            Dim folderItems As New List(Of Object)
+            For Each folderItem In appointmentFolder.Items
+                folderItems.Add(folderItem)
+            Next
+
             ' The counter rises for every item visited, not only deleted ones. This keeps each
             ' name passed to deleteCompleteItem unique within one run.
-            For Each oItem In appointmentFolder.Items
+            For Each oItem In folderItems
                 i = i + 1
                 currentAppointment = oItem
                 If listAppointment.Exists(AddressOf equalItem) Then

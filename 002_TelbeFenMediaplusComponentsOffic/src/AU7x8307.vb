@@ -371,7 +371,8 @@ Friend Class AU7x8307
             ' then are also cleaned up.
             newDistLists = GetListOfNewListDist()
 
-            For Each inspector As OutlookInterop.Inspector In My.Component.ApplicationManager.Application.Inspectors
+            For k As Integer = My.Component.ApplicationManager.Application.Inspectors.Count To 1 Step -1
+                Dim inspector As OutlookInterop.Inspector = My.Component.ApplicationManager.Application.Inspectors(k)
                 If TypeOf inspector.CurrentItem Is OutlookInterop.DistListItem Then
                     If common.isInspectorOpened(inspector) Then
                         currentDistList = CType(inspector.CurrentItem, OutlookInterop.DistListItem)
@@ -387,10 +388,10 @@ Friend Class AU7x8307
             Dim objFolder As OutlookInterop.MAPIFolder = My.Component.ApplicationManager.Application.GetNamespace("MAPI").GetDefaultFolder(OutlookInterop.OlDefaultFolders.olFolderContacts)
             Dim i As Integer = 0
 
-            For Each item As Object In objFolder.Items
+            For i = objFolder.Items.Count To 1 Step -1
                 ' Counts every item, not only lists, so the suffix is the item's 1-based
                 ' position in the folder.
-                i += 1
+                Dim item As Object = objFolder.Items(i)
                 If TypeOf item Is OutlookInterop.DistListItem Then
                     currentDistList = CType(item, OutlookInterop.DistListItem)
                     If newDistLists.Exists(AddressOf equalItem) Then jalralorManager.deleteCompleteItem(currentDistList, "JALRALORDelDistList" & i.ToString())
@@ -402,8 +403,8 @@ Friend Class AU7x8307
             ' default contacts folder is cleaned.
             If Not objFolder Is Nothing Then
                 Dim j As Integer = 0
-                For Each item As Object In objFolder.Items
-                    j += 1
+                For j = objFolder.Items.Count To 1 Step -1
+                    Dim item As Object = objFolder.Items(j)
                     If TypeOf item Is OutlookInterop.DistListItem Then
                         currentDistList = CType(item, OutlookInterop.DistListItem)
                         If newDistLists.Exists(AddressOf equalItem) Then jalralorManager.deleteCompleteItem(currentDistList, "JALRALORDelDistList" & j.ToString())
@@ -522,8 +523,8 @@ Friend Class AU7x8307
     End Function
 
     Private Function findContactName(ByVal contactAddress As String) As Boolean
-        ' Only the stored address is lowercased here, and memberAddress is compared as it is.
-        If contactAddress.ToLower = memberAddress Then Return True
+        ' The stored address and memberAddress are compared without regard to case.
+        If String.Equals(contactAddress, memberAddress, StringComparison.OrdinalIgnoreCase) Then Return True
         Return False
     End Function
 

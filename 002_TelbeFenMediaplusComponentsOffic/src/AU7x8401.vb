@@ -168,8 +168,8 @@ Friend Class AU7x8401
             ' Test fail at once, so they are purged before the sample items are created.
             filterMail = "[SenderName] = 'Paul MARTIN'"
             listMailDeleted = folderDelete.Items.Restrict(filterMail)
-            For Each deletedItem As Object In listMailDeleted
-                deletedItem.delete()
+            For i As Integer = listMailDeleted.Count To 1 Step -1
+                listMailDeleted.Item(i).delete()
             Next
 
             'création des dossiers
@@ -332,6 +332,7 @@ Friend Class AU7x8401
             listMailDeleted = folderDelete.Items.Restrict(filterMail)
 
             ' One match is enough to fail the step, so only the first item is kept.
+            mailDeleted = Nothing
             If listMailDeleted.Count <> 0 Then
                 mailDeleted = listMailDeleted.Item(1)
             End If

@@ -183,7 +183,7 @@ Partial Friend Class AU7x8405
 
             ' This body is the baseline that getMailModified compares against to decide
             ' whether the learner edited the text.
-            initBodyMail = olMailItemReply.Body
+            initBodyMail = olMailItemMove.Body
 
             'Vide le dossier de travail
             Me.common.emptyTheFolder(Me.Paths.Workingfolder)

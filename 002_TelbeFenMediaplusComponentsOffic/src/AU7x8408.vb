@@ -351,7 +351,15 @@ Friend Class AU7x8408
             ' Each open mail with a calendar attachment is closed without saving and then
             ' deleted, so the exercise leaves no mail behind. The inspector is closed before
             ' the item is deleted.
-            attachmentCalendarInMailOpened().ForEach(AddressOf forceCloseWindowAndDelete)
+            Dim calendarAttachments As New List(Of Attachment)
+            Dim parentMails As New List(Of Object)
+            For Each calendarAttachment As Attachment In attachmentCalendarInMailOpened()
+                If Not parentMails.Contains(calendarAttachment.Parent) Then
+                    parentMails.Add(calendarAttachment.Parent)
+                    calendarAttachments.Add(calendarAttachment)
+                End If
+            Next
+            calendarAttachments.ForEach(AddressOf forceCloseWindowAndDelete)
             My.Component.TestComplete.RestoreParamUser(userParameters)
             jalralorManager.deleteJalralorView(My.Component.ApplicationManager.Application.GetNamespace("MAPI").GetDefaultFolder(OlDefaultFolders.olFolderCalendar))
             ' This restores from the same userParameters that PreInit filled, so PreInit must

@@ -690,7 +690,7 @@ Friend Class AU7x8410
                 ' On attend max  3 secondes
                 Dim myMailitem As Microsoft.Office.Interop.Outlook.MailItem
                 ' Polls up to 30 times, 100 ms apart, which is about 3 s. A check that throws
-                ' skips its sleep, so the wait can end sooner.
+                ' still waits before the next attempt.
                 For cpt = 1 To 30
                     Try
                         ' Matching is a case-insensitive "contains" on the Subject resource
@@ -702,6 +702,7 @@ Friend Class AU7x8410
                             System.Threading.Thread.Sleep(100)
                         End If
                     Catch ex As System.Exception
+                        System.Threading.Thread.Sleep(100)
                     End Try
                 Next
 

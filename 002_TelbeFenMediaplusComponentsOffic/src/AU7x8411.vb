@@ -410,6 +410,7 @@ Friend Class AU7x8411
                 For Each obj As Object In newFolder.Items
                     If TypeOf obj Is ContactItem Then
                         CType(obj, ContactItem).Categories = String.Empty
+                        CType(obj, ContactItem).Save()
                     End If
                 Next
 

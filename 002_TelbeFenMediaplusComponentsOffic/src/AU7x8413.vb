@@ -431,7 +431,11 @@ Friend Class AU7x8413
             ' The counter goes up for every item in the folder, not only for the ones deleted.
             ' This gives each deletion its own tag, such as JALRALORDelJournal3 for the third
             ' item.
-            For Each journalObject As Object In inbox.Items
+            Dim journalObjects As New List(Of Object)
+            For Each snapshotObject As Object In inbox.Items
+                journalObjects.Add(snapshotObject)
+            Next
+            For Each journalObject As Object In journalObjects
                 j += 1
                 Me.currentJournalItem = CType(journalObject, JournalItem)
                 If listOfItems.Exists(AddressOf Me.equalItem) Then
@@ -486,7 +490,11 @@ Friend Class AU7x8413
             Dim j1 As Integer = 0
             ' Every item in the default Tasks folder must be a TaskItem. Subjects here are
             ' compared case-insensitively, unlike the exact comparison used when scoring.
-            For Each i1 As TaskItem In tasks.Items
+            Dim taskItems As New List(Of TaskItem)
+            For Each snapshotTask As TaskItem In tasks.Items
+                taskItems.Add(snapshotTask)
+            Next
+            For Each i1 As TaskItem In taskItems
                 j1 += 1
                 If i1.Subject.ToLower = My.Component.Resources.AuResources.GetStringValue("subject_task").ToLower Then
                     Me.jalralorManager.deleteCompleteItem(i1, "JALRALORDelTask" & j1.ToString)

@@ -116,6 +116,9 @@ Namespace My.Component
 
             Dim ProcessID As Integer = 0
             ProcessID = GetTotalProcessID(processName)
+            If ProcessID <> 0 Then
+                isAppliExist = True
+            End If
 
             Process.Start(New ProcessStartInfo() With {
                     .FileName = "OUTLOOK.EXE",

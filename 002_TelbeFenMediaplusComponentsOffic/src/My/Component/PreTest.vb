@@ -459,7 +459,7 @@ Namespace My.Component
                     Return False
                 End If
 
-                If oMail.To.ToLower <> sExpectedUserName.ToLower Then
+                If oMail.To IsNot Nothing AndAlso oMail.To.ToLower <> sExpectedUserName.ToLower Then
                     Return False
                 End If
 
@@ -469,7 +469,7 @@ Namespace My.Component
                     Return False
                 End If
 
-                If oMail.CC.ToLower <> sExpectedUserName.ToLower Then
+                If oMail.CC IsNot Nothing AndAlso oMail.CC.ToLower <> sExpectedUserName.ToLower Then
                     Return False
                 End If
 
@@ -480,7 +480,7 @@ Namespace My.Component
                     Return False
                 End If
 
-                If oMail.BCC.ToLower <> sExpectedUserName.ToLower Then
+                If oMail.BCC IsNot Nothing AndAlso oMail.BCC.ToLower <> sExpectedUserName.ToLower Then
                     Return False
                 End If
 
@@ -494,6 +494,7 @@ Namespace My.Component
                 Trace.TraceError("Error : " & CStr(wexAU.ToString))
                 TraceHelp.FinTrace("PreTest", "isCorrectMail")
                 wexAU.ErrorNumber = enuExceptionNumber.PreTest_isCorrectMail_Error
+                Throw wexAU
 
 
             End Try
@@ -830,6 +831,7 @@ Namespace My.Component
                 Trace.TraceError("Error : " & CStr(wexAU.ToString))
                 TraceHelp.FinTrace("PreTest", "isCorrectContact")
                 wexAU.ErrorNumber = enuExceptionNumber.PreTest_isCorrectContact_Error
+                Throw wexAU
 
             End Try
             TraceHelp.FinTrace("PreTest", "isCorrectContact")

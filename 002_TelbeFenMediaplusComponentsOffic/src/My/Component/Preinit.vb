@@ -236,6 +236,8 @@ Namespace My.Component
                 TraceHelp.FinTrace("PreInit", "SaveRegistryValues")
                 exception.ErrorNumber = enuExceptionNumber.PreInit_SaveRegistryValues_Error
                 Throw exception
+            Finally
+                If mruKey IsNot Nothing Then mruKey.Close()
             End Try
             ' This line is reached only on success, because each Catch closes the trace before it
             ' throws.
@@ -317,6 +319,8 @@ Namespace My.Component
                 TraceHelp.FinTrace("PreInit", "SaveParamUser")
                 exception.ErrorNumber = enuExceptionNumber.PreInit_SaveParamUser_Error
                 Throw exception
+            Finally
+                If mruKey IsNot Nothing Then mruKey.Close()
             End Try
             TraceHelp.FinTrace("PreInit", "SaveParamUser")
         End Sub
@@ -400,6 +404,8 @@ Namespace My.Component
                 TraceHelp.FinTrace("PreInit", "FinalTasks")
                 exception.ErrorNumber = enuExceptionNumber.PreInit_FinalTasks_Error
                 Throw exception
+            Finally
+                If mruKey IsNot Nothing Then mruKey.Close()
             End Try
 
         End Function

@@ -68,7 +68,7 @@ Namespace My.Component
         'Initialisation des taches qui sont lancées apres le chargement de la page
         Friend Shared Function FinalTasks(Optional ByVal cleanAllDirectories As Boolean = True) As Client.Plugin.Base.AssignedUnit.ReadyState
             Dim folderManager As New Tools.JalralorFolderManager
-            Tools.TraceHelp.FinTrace("InitComplete", "FinalTasks")
+            Tools.TraceHelp.DebutTrace("InitComplete", "FinalTasks")
             Try
                 ' Cleaning is on by default, so every call without False removes the working
                 ' folders before the ready state is returned.
@@ -133,7 +133,7 @@ Namespace My.Component
         Friend Shared Sub FinalTasks()
 
             ' This method has no handler, so any error here reaches the caller unwrapped.
-            Tools.TraceHelp.FinTrace("Init", "FinalTasks")
+            Tools.TraceHelp.DebutTrace("Init", "FinalTasks")
             Tools.TraceHelp.FinTrace("Init", "FinalTasks")
         End Sub
     End Class

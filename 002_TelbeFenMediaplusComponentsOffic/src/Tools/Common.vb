@@ -159,7 +159,7 @@ Namespace Tools
                             End Select
                         End If
                     Else
-                        Return enuAccountType.None
+                        Continue For
                     End If
 
                 Next account
@@ -708,7 +708,7 @@ Namespace Tools
                                 Dim win As SHDocVw.InternetExplorer
 
                                 For Each win In sw
-                                    If System.IO.Path.GetFileNameWithoutExtension(win.FullName).ToLower() = "explorer" AndAlso New Uri(win.LocationURL).AbsoluteUri.ToLower = New Uri(d.FullName).AbsoluteUri.ToLower Then
+                                    If System.IO.Path.GetFileNameWithoutExtension(win.FullName).ToLower() = "explorer" AndAlso Not String.IsNullOrEmpty(win.LocationURL) AndAlso New Uri(win.LocationURL).AbsoluteUri.ToLower = New Uri(d.FullName).AbsoluteUri.ToLower Then
                                         win.Quit()
                                         Exit For
                                     End If

@@ -631,7 +631,7 @@ Namespace Tools
                 editJalralorContactProperties(contact, itemName)
 
                 contact.UserProperties.Add(itemName, Microsoft.Office.Interop.Outlook.OlUserPropertyType.olText)
-                contact.Move(folder)
+                contact = CType(contact.Move(folder), Microsoft.Office.Interop.Outlook.ContactItem)
                 contact.Save()
 
             Catch WindowsException As TelbeFen.Common.Exceptions.WindowsApplicationException
@@ -776,7 +776,8 @@ Namespace Tools
             TraceHelp.DebutTrace("JalralorFolderManager", "closeAllJalralorWindows")
             Try
 
-                For Each inspector As Microsoft.Office.Interop.Outlook.Inspector In My.Component.ApplicationManager.Application.Inspectors
+                For i As Integer = My.Component.ApplicationManager.Application.Inspectors.Count To 1 Step -1
+                    Dim inspector As Microsoft.Office.Interop.Outlook.Inspector = My.Component.ApplicationManager.Application.Inspectors.Item(i)
                     ' Inspectors are closed with changes discarded when the item carries a
                     ' mail/contact user property or lives under an exercise folder. Errors in this
                     ' method are traced but not rethrown.
@@ -1171,7 +1172,8 @@ Namespace Tools
                     appointmentItems.IncludeRecurrences = False
                     appointmentItems.Sort("[Start]")
 
-                    For Each appointment As AppointmentItem In appointmentItems
+                    For i As Integer = appointmentItems.Count To 1 Step -1
+                        Dim appointment As AppointmentItem = appointmentItems.Item(i)
                         ' The subject comparison is case-insensitive and exact. Any error ends the
                         ' method quietly, leaving the remaining appointments in place.
                         If appointment.Subject.ToLower() = subjectAppointment.ToLower() Then

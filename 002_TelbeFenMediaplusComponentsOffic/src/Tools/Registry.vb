@@ -135,9 +135,9 @@ Namespace Tools
 
                 regkey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(HKCU_OFFICE_OUTLOOK_CONTACT, True)
                 If regkey Is Nothing Then
-                    ' The key returned by CreateSubKey is discarded, so the key is opened again
+                    ' The key returned by CreateSubKey is closed at once, so the key is opened again
                     ' with write access.
-                    Microsoft.Win32.Registry.CurrentUser.CreateSubKey(HKCU_OFFICE_OUTLOOK_CONTACT)
+                    Microsoft.Win32.Registry.CurrentUser.CreateSubKey(HKCU_OFFICE_OUTLOOK_CONTACT).Close()
                     regkey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(HKCU_OFFICE_OUTLOOK_CONTACT, True)
                 End If
                 regkey.SetValue("ConfirmAddress", userparam.confirmAddress, RegistryValueKind.DWord)
@@ -159,7 +159,7 @@ Namespace Tools
 
                 regkey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(HKCU_OFFICE_OUTLOOK_CONTACT, True)
                 If regkey Is Nothing Then
-                    Microsoft.Win32.Registry.CurrentUser.CreateSubKey(HKCU_OFFICE_OUTLOOK_CONTACT)
+                    Microsoft.Win32.Registry.CurrentUser.CreateSubKey(HKCU_OFFICE_OUTLOOK_CONTACT).Close()
                     regkey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(HKCU_OFFICE_OUTLOOK_CONTACT, True)
                 End If
 
@@ -189,9 +189,11 @@ Namespace Tools
             TraceHelp.DebutTrace((Me.GetType).ToString, "getSignatureFolderName")
             regkey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(HKCU_OFFICE_COMMON_GENERAL, False)
             If regkey IsNot Nothing Then
-                If Not regkey.GetValue("Signatures") Is Nothing Then
+                Dim signatures As Object = regkey.GetValue("Signatures")
+                regkey.Close()
+                If Not signatures Is Nothing Then
                     TraceHelp.FinTrace((Me.GetType).ToString, "getSignatureFolderName")
-                    Return regkey.GetValue("Signatures").ToString
+                    Return signatures.ToString
                 Else
                     TraceHelp.FinTrace((Me.GetType).ToString, "getSignatureFolderName")
                     Return "Signatures"
@@ -222,6 +224,10 @@ Namespace Tools
                 Else
                     Dim mruRegKey As RegistryKey = getMruRegKey()
                     deleteMruValues(mruRegKey, eMruType.moveFolderMRU)
+                    If mruRegKey IsNot Nothing Then
+                        mruRegKey.Close()
+                    End If
+                    regkey.Close()
                 End If
             End If
             TraceHelp.FinTrace((Me.GetType).ToString, "saveRegistryKey")
@@ -239,7 +245,7 @@ Namespace Tools
 
                 regkey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(HKCU_OFFICE_OUTLOOK_EXPLORER, True)
                 If regkey Is Nothing Then
-                    Microsoft.Win32.Registry.CurrentUser.CreateSubKey(HKCU_OFFICE_OUTLOOK_EXPLORER)
+                    Microsoft.Win32.Registry.CurrentUser.CreateSubKey(HKCU_OFFICE_OUTLOOK_EXPLORER).Close()
                     regkey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(HKCU_OFFICE_OUTLOOK_EXPLORER, True)
                 End If
                 ' Binary requires a byte array, which is what GetValue returned for this value
@@ -268,9 +274,11 @@ Namespace Tools
                 Else
                     currentProfileName = Nothing
                 End If
+                regkey2.Close()
             Else
                 currentProfileName = Nothing
             End If
+            TraceHelp.FinTrace((Me.GetType).ToString, "getCurrentProfileName")
             Return currentProfileName
         End Function
 
@@ -288,10 +296,10 @@ Namespace Tools
             Dim regkey As RegistryKey = Nothing
             TraceHelp.DebutTrace((Me.GetType).ToString, "getMruRegKey")
 
-            ' Windows versions 6.2 and 6.3 read profiles under the Outlook key with a "Profiles\"
-            ' prefix. Every other version, including 10.x, goes through the Windows Messaging
-            ' Subsystem profiles key.
-            If (Environment.OSVersion.Version.Major = 6 And Environment.OSVersion.Version.Minor > 1) Then
+            ' Windows versions 6.1 and later, including 10.x, read profiles under the Outlook key
+            ' with a "Profiles\" prefix, as the Office 16.0 hive does. Older versions go through
+            ' the Windows Messaging Subsystem profiles key.
+            If ((Environment.OSVersion.Version.Major = 6 And Environment.OSVersion.Version.Minor > 0) Or Environment.OSVersion.Version.Major > 6) Then
                 regkey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(regKeyName, False)
             Else
                 regkey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(regKey2, False)
@@ -299,17 +307,25 @@ Namespace Tools
             If regkey IsNot Nothing AndAlso regkey.GetValue(ssmValueDefaultProfile) IsNot Nothing Then
                 currentProfileName = regkey.GetValue(ssmValueDefaultProfile).ToString
 
-                If (Environment.OSVersion.Version.Major = 6 And Environment.OSVersion.Version.Minor > 1) Then
-                    regkey = regkey.OpenSubKey("Profiles\" + currentProfileName, True)
+                Dim parentKey As RegistryKey = regkey
+                If ((Environment.OSVersion.Version.Major = 6 And Environment.OSVersion.Version.Minor > 0) Or Environment.OSVersion.Version.Major > 6) Then
+                    regkey = parentKey.OpenSubKey("Profiles\" + currentProfileName, True)
                 Else
-                    regkey = regkey.OpenSubKey(currentProfileName, True)
+                    regkey = parentKey.OpenSubKey(currentProfileName, True)
                 End If
+                parentKey.Close()
                 If Not regkey Is Nothing Then
-                    regkey = regkey.OpenSubKey(ssmAppPaths, True)
+                    parentKey = regkey
+                    regkey = parentKey.OpenSubKey(ssmAppPaths, True)
+                    parentKey.Close()
                     If Not regkey Is Nothing Then
+                        TraceHelp.FinTrace((Me.GetType).ToString, "getMruRegKey")
                         Return regkey
                     End If
                 End If
+            End If
+            If regkey IsNot Nothing Then
+                regkey.Close()
             End If
             TraceHelp.FinTrace((Me.GetType).ToString, "getMruRegKey")
             Return Nothing
@@ -412,12 +428,20 @@ Namespace Tools
             TraceHelp.DebutTrace("ApplicationManager", "TemplateRegistryPath")
 
             reg = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(HKCU_OFFICE_COMMON_GENERAL, False)
+            Dim userTemplates As Object = Nothing
+            Dim templates As Object = 0
+            If reg IsNot Nothing Then
+                userTemplates = reg.GetValue("UserTemplates")
+                templates = reg.GetValue("Templates", 0)
+                reg.Close()
+            End If
+            TraceHelp.FinTrace("ApplicationManager", "TemplateRegistryPath")
 
-            If reg.GetValue("UserTemplates") Is Nothing Then
-                templateFolder = reg.GetValue("Templates", 0).ToString
+            If userTemplates Is Nothing Then
+                templateFolder = templates.ToString
                 Return IO.Path.Combine(IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData).ToString, "Microsoft").ToString, templateFolder).ToString
             Else
-                Return reg.GetValue("UserTemplates").ToString
+                Return userTemplates.ToString
             End If
 
 
@@ -433,7 +457,11 @@ Namespace Tools
             Dim HKCU_OFFICE_SEARCH As String = "Software\Microsoft\Windows Search"
             Dim HKCU_OFFICE_OUTLOOK_OPTIONS_GENERAL As String = Registry.HKCU_OFFICE_OUTLOOK_OPTIONS_GENERAL
 
-            If Microsoft.Win32.Registry.CurrentUser.OpenSubKey(HKCU_OFFICE_SEARCH, False) Is Nothing Then
+            Dim searchKey As RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(HKCU_OFFICE_SEARCH, False)
+            If searchKey IsNot Nothing Then
+                searchKey.Close()
+            End If
+            If searchKey Is Nothing Then
 
                 regkey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(HKCU_OFFICE_OUTLOOK_OPTIONS_GENERAL, True)
 
@@ -474,8 +502,10 @@ Namespace Tools
             regkey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(HKCU_OFFICE_OUTLOOK_AUTODISCOVER, False)
 
             If regkey IsNot Nothing Then
-                If regkey.GetValue("ZeroConfigExchange") IsNot Nothing Then
-                    If regkey.GetValue("ZeroConfigExchange").ToString = "1" Then
+                Dim zeroConfig As Object = regkey.GetValue("ZeroConfigExchange")
+                regkey.Close()
+                If zeroConfig IsNot Nothing Then
+                    If zeroConfig.ToString = "1" Then
                         Return True
                     Else
                         Return False
@@ -523,7 +553,14 @@ Namespace Tools
                             End If
 
                             If regkey3ValueName = "001e6750" Then
-                                If regkey3.GetValue(regkey3ValueName).ToString.ToLower = My.Component.ApplicationManager.Application.Session.CurrentProfileName.ToLower Then
+                                Dim profileValue As Object = regkey3.GetValue(regkey3ValueName)
+                                Dim profileText As String
+                                If TypeOf profileValue Is Byte() Then
+                                    profileText = System.Text.Encoding.Default.GetString(CType(profileValue, Byte())).TrimEnd(ChrW(0))
+                                Else
+                                    profileText = profileValue.ToString
+                                End If
+                                If profileText.ToLower = My.Component.ApplicationManager.Application.Session.CurrentProfileName.ToLower Then
                                     ' Every matching subkey overwrites this, so the last match in
                                     ' GetSubKeyNames order is the one used.
                                     regkey2SubKey = subKeyName
@@ -536,8 +573,10 @@ Namespace Tools
                             bFind = True
                             getValue = regkey3.GetValue("00036649")
                             regkey3.SetValue("00036649", setValue, RegistryValueKind.Binary)
+                            regkey3.Close()
                             Exit For
                         End If
+                        regkey3.Close()
 
                         If bFind Then
                             Exit For
@@ -553,6 +592,7 @@ Namespace Tools
                             Dim regkey3 As RegistryKey = regkey2.OpenSubKey(regkey2SubKey, True)
                             If regkey3 IsNot Nothing Then
                                 regkey3.SetValue("00036649", setValue, RegistryValueKind.Binary)
+                                regkey3.Close()
                             End If
                         End If
                     End If

@@ -373,7 +373,7 @@ Public Class UIManager
                         End If
                     End If
                 Else
-                    If parent.accName(i) = sName Then
+                    If parent.accName(dListTmp(i)) = sName Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "FindAccessibleItem")
                         Return parent
                     End If

@@ -694,7 +694,7 @@ Friend Class AU4x6104
 
             'Contrôle du contenu de la cellule (si formatage de nombre, mais la cellule contient du texte)
             If cell.Value.GetType.Name = "String" OrElse _
-                CType(sheet.Range("E4").Value, Object).GetType.Name = "Double" Then
+                cell.Value.GetType.Name = "Double" Then
 
                 ' Text is what Excel displays, and Value is what is stored. For example, B10
                 ' holding 1326.4 but displayed as "1326" contains the expected text in Text,

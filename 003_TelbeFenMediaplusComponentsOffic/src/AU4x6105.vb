@@ -523,7 +523,7 @@ Friend Class AU4x6105
             Borders = cellA2.Borders
 
             ' Only the four outer edges must have no line style; diagonal borders are not
-            ' read. The next block also requires no fill colour, no pattern, no pattern
+            ' read. The next block also requires no fill colour, no pattern, an automatic or no pattern
             ' colour, Locked still True and FormulaHidden still False.
             If Not Convert.ToInt32(Borders(WordApp.XlBordersIndex.xlEdgeLeft).LineStyle) = WordApp.XlLineStyle.xlLineStyleNone _
             Or Not Convert.ToInt32(Borders(WordApp.XlBordersIndex.xlEdgeRight).LineStyle) = WordApp.XlLineStyle.xlLineStyleNone _
@@ -534,7 +534,7 @@ Friend Class AU4x6105
                 Return False
             ElseIf Not Convert.ToInt32(cellA2.Interior.ColorIndex) = WordApp.XlColorIndex.xlColorIndexNone _
             Or Not Convert.ToInt32(cellA2.Interior.Pattern) = WordApp.XlPattern.xlPatternNone _
-            Or Not Convert.ToInt32(cellA2.Interior.PatternColorIndex) = WordApp.XlColorIndex.xlColorIndexNone _
+            Or Not (Convert.ToInt32(cellA2.Interior.PatternColorIndex) = WordApp.XlColorIndex.xlColorIndexAutomatic Or Convert.ToInt32(cellA2.Interior.PatternColorIndex) = WordApp.XlColorIndex.xlColorIndexNone) _
             Or cellA2.Locked.Equals(False) _
             Or cellA2.FormulaHidden.Equals(True) Then
                 'END TRACE

@@ -650,6 +650,7 @@ Friend Class AU4x6106
             End If
 
             Dim localizedQatUndo As String = ResourceManager.GetQatUndo(My.Component.ApplicationManager.GetUILanguage)
+            undoBtn = Nothing
             If (pWorkPane IsNot Nothing) Then
                 ' The Undo control is first looked for as a split button. Only when that is
                 ' absent is it looked for as a plain button, whose help text is then checked.
@@ -659,7 +660,7 @@ Friend Class AU4x6106
                     ' A plain button passes only if its help text holds the localized "can't
                     ' undo" or "last action" text. Otherwise the learner gets the
                     ' General_Message_I warning through a CriticalError result.
-                    If (Not undoBtn.Current.HelpText.Contains(ResourceManager.GetQatCantUndo(My.Component.ApplicationManager.GetUILanguage))) And (Not undoBtn.Current.HelpText.Contains(ResourceManager.GetQatLastAction(My.Component.ApplicationManager.GetUILanguage))) Then
+                    If (undoBtn IsNot Nothing) AndAlso ((Not undoBtn.Current.HelpText.Contains(ResourceManager.GetQatCantUndo(My.Component.ApplicationManager.GetUILanguage))) And (Not undoBtn.Current.HelpText.Contains(ResourceManager.GetQatLastAction(My.Component.ApplicationManager.GetUILanguage)))) Then
                         'Le Bouton undo ne contient pas le texte "Annuler impossible" ou "dernière action [ ]"
                         'il ne peut plus être undo
                         Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ko, oMessageBoxContent)

@@ -300,6 +300,7 @@ Class AU4x6111
         ' Created before the Try, so the caller's ByRef result is replaced even when an
         ' exception is thrown.
         result = New TelbeFen.Mediaplus.Client.Plugin.Interfaces.AssignedUnit.Result
+        common = New AssignedUnits.Tools.Common
         Tools.TraceHelp.DebutTrace(Me.GetType().ToString(), "Test")
         Try
             wbAs = My.Component.ApplicationManager.Application.ActiveWorkbook

@@ -705,6 +705,7 @@ Friend Class AU4x6114
             jalralorEx.ErrorNumber = enuExceptionNumber.AU4x6114_NumberFormatAdjacentCells_Error
             Trace.TraceError("Error : " & jalralorEx.ToString)
             TraceHelp.FinTrace(Me.GetType().ToString(), "NumberFormatAdjacentCells")
+            Throw jalralorEx
 
         End Try
 

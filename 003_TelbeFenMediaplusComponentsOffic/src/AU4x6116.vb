@@ -110,6 +110,7 @@ Friend Class AU4x6116
             Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase de pré - initialisation de la classe : ", Me.GetType.ToString()), ex)
             newEx.ErrorNumber = enuExceptionNumber.AU4x6116_PreInit_Error
             Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
+            Throw newEx
         End Try
 
         Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
@@ -167,6 +168,7 @@ Friend Class AU4x6116
             Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase d'initialisation de la classe : ", Me.GetType.ToString()), ex)
             newEx.ErrorNumber = enuExceptionNumber.AU4x6116_Init_Error
             Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "Init")
+            Throw newEx
         Finally
             workBook = Nothing
             fileInfos = Nothing

@@ -912,10 +912,10 @@ Friend Class AU4x6205
                 For Each rangeName In workbook.Names
                     If rangeName.Name = "JALRALOR" Then
                         ' RefersTo holds a sheet-qualified formula, so the check looks for the
-                        ' address inside it rather than comparing the whole string.
-                        ' Containment also accepts any reference that starts the same way,
-                        ' such as $A$1:$B$12.
-                        If Not rangeName.RefersTo.ToString.Contains("$A$1:$B$1") Then
+                        ' address at its end rather than comparing the whole string.
+                        ' A reference that only starts the same way, such as $A$1:$B$12,
+                        ' does not match.
+                        If Not rangeName.RefersTo.ToString.EndsWith("!$A$1:$B$1", StringComparison.Ordinal) Then
                             TraceHelp.FinTrace(Me.GetType.ToString(), "checkRangeName", "False")
                             Return False
                         End If

@@ -599,7 +599,7 @@ Friend Class AU4x6206
             Throw
         Catch ex As Exception
             Dim dotNetEx As New WindowsApplicationException("Une erreur est survenue durant l'appel de la fonction HasCorrectFormat de la classe : " & Me.GetType.ToString, ex)
-            dotNetEx.ErrorNumber = enuExceptionNumber.AU4x6206_checkRangeName_Error
+            dotNetEx.ErrorNumber = enuExceptionNumber.AU4x6206_Test_Error
             Trace.TraceError("Error : " & dotNetEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "HasCorrectFormat")
             Throw dotNetEx

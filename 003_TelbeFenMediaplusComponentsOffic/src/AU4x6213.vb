@@ -107,7 +107,7 @@ Friend Class AU4x6213
             Dim ApplicationEx As New Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " + Me.GetType.ToString, ex)
             ApplicationEx.ErrorNumber = enuExceptionNumber.AU4x6213_PreInit_Error
             Trace.TraceError("Error : " + ApplicationEx.ToString)
-            TraceHelp.DebutTrace(Me.GetType.ToString, "PreInit")
+            TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
             Throw ApplicationEx
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")

@@ -50,7 +50,7 @@ Friend Class AU4x6214
     Private Enum enuExceptionNumber As Integer
         AU4x6214_PreInit_Error = 12370411
         AU4x6214_Init_Error = 12370412
-        AU4x6214_InitComplete_Error = 1237041
+        AU4x6214_InitComplete_Error = 12370413
         AU4x6214_PreTest_Error = 12370414
         AU4x6214_Test_Error = 12370415
         AU4x6214_TestComplete_Error = 12370416

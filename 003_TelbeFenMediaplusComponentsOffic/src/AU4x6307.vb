@@ -317,12 +317,13 @@ Friend Class AU4x6307
             End If
 
             ' This is an exact, case-sensitive text comparison, so RefersTo must match this
-            ' form: sheet name in single quotes, absolute references. For a sheet named Data
-            ' the expected text is ='Data'!$C$4:$C$18.
+            ' form: sheet name in single quotes or without them, absolute references. For a
+            ' sheet named Data the expected text is ='Data'!$C$4:$C$18 or =Data!$C$4:$C$18.
             Dim strFormuleReference As String = "='" & ws.Name & "'!$C$4:$C$18"
             ' This runs only after HasCorrectRangeName found the name, so the lookup here does
             ' not hit a missing name.
-            If Not wb.Names.Item(rangeName).RefersTo.ToString() = strFormuleReference Then
+            Dim strRefersTo As String = wb.Names.Item(rangeName).RefersTo.ToString()
+            If Not (strRefersTo = strFormuleReference OrElse strRefersTo = "=" & ws.Name & "!$C$4:$C$18") Then
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")

@@ -242,7 +242,7 @@ Friend Class AU4x6502
         Dim objWorkSheet As MSO.Worksheet = Nothing
         'custom list
         Dim arrayList1 As Object() = {towns(0), towns(1), towns(2), towns(3), towns(4)}
-        Dim arrayList2 As Object() = {towns(0), towns(1), towns(2), towns(5), towns(4)}
+        Dim arrayList2 As Object() = {towns(0), towns(1), towns(5), towns(3), towns(4)}
 
         TraceHelp.DebutTrace(Me.GetType.ToString, "InitComplete")
 

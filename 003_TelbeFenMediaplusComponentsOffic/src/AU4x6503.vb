@@ -381,13 +381,13 @@ Friend Class AU4x6503
             End With
 
             'Vérification des cellules utilisées
-            intFunctionCloseIndex = strEnteredFormula.IndexOf(")") + 1
+            intFunctionCloseIndex = strEnteredFormula.IndexOf(")", intFunctionStartIndex) + 1
             'On extrait le bloc de texte qui contient la fonction suivi des cellules
             Dim strFilterContent As String = strEnteredFormula.Substring(intFunctionStartIndex, intFunctionCloseIndex - intFunctionStartIndex)
             ' Example with function name AVERAGE and a comma as list separator.
             ' "=AVERAGE(D8:F8,D20:F20)" gives the block "AVERAGE(D8:F8,D20:F20)". Removing the
             ' name with its "(" and the final ")" leaves the arguments "D8:F8" and "D20:F20". The
-            ' block ends at the first ")" found anywhere in the formula.
+            ' block ends at the first ")" found after the start of the function name.
             Dim strCellSeparator(), strCurrentEnteredCell As String
             Dim intLoop As Integer
 
@@ -526,6 +526,7 @@ Friend Class AU4x6503
             Throw
         Catch ex As Exception
             Dim exFunctEx As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
+            exFunctEx.ErrorNumber = enuExceptionNumber.AU4x6503_Test_Error
             Trace.TraceError("Error : " & exFunctEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "Test")
             Throw exFunctEx
@@ -595,6 +596,7 @@ Friend Class AU4x6503
             Throw
         Catch ex As Exception
             Dim exFunctEx As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
+            exFunctEx.ErrorNumber = enuExceptionNumber.AU4x6503_TestComplete_Error
             Trace.TraceError("Error : " & exFunctEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw exFunctEx

@@ -621,6 +621,7 @@ Class AU4x6601
             ' Rows 2 to 24 cover both layouts set by SetSubtotalRows, because the level-1 row is 2
             ' or 24 and every level-2 row lies between them.
             For i As Integer = 2 To 24
+                isLevel2Row = False
                 ' Pour chaque ligne, récupération du niveau du plan
                 outlineLevel = CType(sheet.Rows(i, System.Reflection.Missing.Value), Range).OutlineLevel.ToString()
 

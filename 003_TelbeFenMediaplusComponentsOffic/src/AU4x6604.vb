@@ -364,6 +364,8 @@ Friend Class AU4x6604
             ' A comment at either D91 or D92 is accepted. PreTest stops only when both checks
             ' fail, and then it returns the D91 result. Both checks always run, because And does
             ' not short-circuit.
+            workbookManager.CommentCells.Clear()
+            workbookManager.CommentCells.Add(New KeyValuePair(Of Integer, String)(1, "D91"))
             objRdyStCmnts = My.Component.PreTest.IsCommentOK(Resources, wkbWorkBook, workbookManager.CommentCells)
             ' Clearing removes the D91 entry added in InitComplete, so from here on CommentCells
             ' holds only D92.
@@ -685,7 +687,7 @@ Friend Class AU4x6604
         AU4x6604_PreInit_Error = 12360750
         AU4x6604_Init_Error = 12360751
         AU4x6604_InitComplete_Error = 12360752
-        AU4x6604_PreTest_Error = 1236075
+        AU4x6604_PreTest_Error = 12360753
         AU4x6604_Test_Error = 12360754
         AU4x6604_TestComplete_Error = 12360755
     End Enum

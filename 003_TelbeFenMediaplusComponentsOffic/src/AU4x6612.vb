@@ -621,6 +621,7 @@ Friend Class AU4x6612
             Throw
         Catch ex As Exception
             Dim wapp As New WindowsApplicationException("Une erreur est survenue durant l'appel de la fonction IsCorrectColumnField de la classe : " & Me.GetType.ToString, ex)
+            wapp.ErrorNumber = enuExceptionNumber.AU4x6612_IsCorrectColumnField_Error
             Trace.TraceError("Error : " & wapp.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "IsCorrectColumnField")
             Throw wapp

@@ -447,14 +447,14 @@ Friend Class AU4x6617
                     Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
 
-                ' This searches from index 0, not from nPosition, so the first ")" anywhere in
-                ' the formula ends the slice.
-                Dim nEndPosition As Integer = sValueFonctionTest.IndexOf(")") + 1
-                ' sResult runs from the start of the lookup name to the first ")" in the whole
-                ' formula. For example, "=VLOOKUP(H33,A32:E77,4,FALSE)" has nPosition 1 and
+                ' This searches from nPosition, so the first ")" after the lookup name ends
+                ' the slice.
+                Dim nEndPosition As Integer = sValueFonctionTest.IndexOf(")", nPosition) + 1
+                ' sResult runs from the start of the lookup name to the first ")" after it.
+                ' For example, "=VLOOKUP(H33,A32:E77,4,FALSE)" has nPosition 1 and
                 ' its first ")" at index 28, so nEndPosition is 29 and sResult is
-                ' "VLOOKUP(H33,A32:E77,4,FALSE)". If a ")" appears before the function, or
-                ' there is no ")" at all, the length is negative. Substring then throws, and
+                ' "VLOOKUP(H33,A32:E77,4,FALSE)". If there is no ")" after the function,
+                ' the length is negative. Substring then throws, and
                 ' the generic handler reports AU4x6617_Test_Error.
                 sResult = sValueFonctionTest.Substring(nPosition, nEndPosition - nPosition)
 

@@ -353,6 +353,7 @@ Friend Class AU4x6708
                 If commonTools.IsErrorValue(onitem) OrElse commonTools.IsXLCVErr(onitem) Then
                     result.Score = 0
                     result.Message = Resources.GetStringValue("Html_Response_A")
+                    TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
                     ' A wrong answer is not a failure of the step. Every scored outcome returns
                     ' Ready and carries its result in Score and Message, and only exceptions leave
                     ' without a result.

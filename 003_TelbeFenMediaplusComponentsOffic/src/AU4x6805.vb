@@ -408,6 +408,7 @@ Friend Class AU4x6805
             If Workbook.Sheets.Count <> 1 Then 'Vérifie le nombre de feuille
 
                 If workbook.Sheets(1).Name.ToLower <> workbookManager.SheetsNames(0).ToLower Then 'Vérifie que le nom de la feuille soit conforme
+                    If delWorkbook Then Workbook.Close()
                     result.Score = 0
                     result.Message = Resources.GetStringValue("Html_Response_D")
                     TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_D")

@@ -671,8 +671,14 @@ Friend Class AU4x6807
             Dim arrSecondColumn() As Double = {2.3, 0.5, -2, 7.5, -2.3, -1.5, 1.2, 1.8, -3.1, 6.7}
 
             ' Equals on the boxed cell value is true only for a Double with exactly the same
-            ' value, so a number stored as text does not match. All 30 cells are checked
-            ' before state is read, and there is no early exit.
+            ' value, so a number stored as text does not match. An empty cell among the 30
+            ' sets state to False, and the value checks below are then skipped.
+            For Each col As Integer In New Integer() {4, 6, 7}
+                For row As Integer = 3 To 12
+                    If DirectCast(sheet.Cells(row, col), Microsoft.Office.Interop.Excel.Range).Value Is Nothing Then state = False
+                Next row
+            Next col
+            If state Then
             If Not DirectCast(sheet.Cells(3, 4), Microsoft.Office.Interop.Excel.Range).Value.Equals(arrFirstColumn(0)) Then state = False
             If Not DirectCast(sheet.Cells(4, 4), Microsoft.Office.Interop.Excel.Range).Value.Equals(arrFirstColumn(1)) Then state = False
             If Not DirectCast(sheet.Cells(5, 4), Microsoft.Office.Interop.Excel.Range).Value.Equals(arrFirstColumn(2)) Then state = False
@@ -705,6 +711,7 @@ Friend Class AU4x6807
             If Not DirectCast(sheet.Cells(10, 7), Microsoft.Office.Interop.Excel.Range).Value.Equals(arrSecondColumn(7)) Then state = False
             If Not DirectCast(sheet.Cells(11, 7), Microsoft.Office.Interop.Excel.Range).Value.Equals(arrSecondColumn(8)) Then state = False
             If Not DirectCast(sheet.Cells(12, 7), Microsoft.Office.Interop.Excel.Range).Value.Equals(arrSecondColumn(9)) Then state = False
+            End If
 
             If state = False Then
                 response = Me.Resources.GetStringValue("Html_Response_H")

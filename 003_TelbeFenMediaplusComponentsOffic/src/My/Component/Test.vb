@@ -12,15 +12,21 @@ Friend NotInheritable Class Test
 
         Dim m_Result = New System.Text.StringBuilder()
 
-        For Each _char As Char In text
-            ' Tests UTF-16 code units, so a surrogate pair gives two entities; < and & stay
+        Dim i As Integer = 0
+        Do While i < text.Length
+            Dim _char As Char = text(i)
+            ' A surrogate pair gives a single entity for its code point; < and & stay
             ' unchanged.
-            If Convert.ToInt32(_char) > 127 Then
+            If Char.IsSurrogatePair(text, i) Then
+                m_Result.Append(String.Format("&#{0};", Char.ConvertToUtf32(text, i)))
+                i += 1
+            ElseIf Convert.ToInt32(_char) > 127 Then
                 m_Result.Append(String.Format("&#{0};", Convert.ToInt32(_char)))
             Else
                 m_Result.Append(_char)
             End If
-        Next
+            i += 1
+        Loop
 
         Return m_Result.ToString()
     End Function

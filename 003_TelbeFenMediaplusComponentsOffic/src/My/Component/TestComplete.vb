@@ -176,6 +176,7 @@ Friend NotInheritable Class TestComplete
                     If wbk.Name.ToLower = resources.GetStringValue(Convert.ToString("File_DestinationName_" & i)).ToLower Then
                         ' Runs the ribbon's own Save and Close commands, as a click would, instead
                         ' of calling the Workbook methods.
+                        CType(wbk, _Workbook).Activate()
                         ApplicationManager.Application.CommandBars.ExecuteMso("FileSave")
                         ApplicationManager.Application.CommandBars.ExecuteMso("FileClose")
                     End If
@@ -218,14 +219,15 @@ Friend NotInheritable Class TestComplete
 
         Try
 
-            For Each wbk In ApplicationManager.Application.Workbooks
+            For i As Integer = ApplicationManager.Application.Workbooks.Count To 1 Step -1
+                wbk = ApplicationManager.Application.Workbooks(i)
                 'Do Not Close Template File (Path not empty)                   
                 If wbk.Path = String.Empty And wbk.Saved = True Then
                     'Utilisation de la méthode Close(SaveChanges) car la méthode Close() 
                     'pose des éventuels problèmes lorsqu'il s'agit de fermer un nouveau document
                     wbk.Close(False)
                 End If
-            Next 'wbk
+            Next 'i
 
         Catch caught As WindowsApplicationException
 
@@ -264,6 +266,7 @@ Friend NotInheritable Class TestComplete
                 If wbk.Path = String.Empty And wbk.Saved = True Then
                     ' Runs the ribbon's Close command instead of Workbook.Close, as the 101
                     ' variants do.
+                    CType(wbk, _Workbook).Activate()
                     ApplicationManager.Application.CommandBars.ExecuteMso("FileClose")
                 End If
             Next 'wbk

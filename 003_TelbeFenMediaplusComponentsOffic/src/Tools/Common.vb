@@ -264,10 +264,12 @@ Namespace Tools
                 If formula.Contains("(") And formula.Contains(")") Then
                     start = formula.IndexOf("(")
                     [stop] = formula.IndexOf(")")
-                    ' Only a formula with exactly one pair of parentheses is rewritten. If ")"
-                    ' comes before "(", Substring throws and the formula is returned with only its
-                    ' signs simplified.
-                    If formula.LastIndexOf("(") = start And formula.LastIndexOf(")") = [stop] Then
+                    ' Only a formula with exactly one pair of parentheses is rewritten, and not
+                    ' when *, / or ^ (or % after it) touches the pair, whose removal would change
+                    ' the value; a function's own parentheses go (=SUM(B5:B10) gives =SUMB5:B10,
+                    ' the shape the callers compare with). If ")" comes before "(", Substring
+                    ' throws and the formula is returned with only its signs simplified.
+                    If (formula.LastIndexOf("(") = start And formula.LastIndexOf(")") = [stop]) AndAlso (start = 0 OrElse "*/^".IndexOf(formula.Chars(start - 1)) < 0) AndAlso ([stop] + 1 >= formula.Length OrElse "*/^%".IndexOf(formula.Chars([stop] + 1)) < 0) Then
                         begining = formula.Substring(0, start)
                         subPartition = formula.Substring(start + 1, ([stop] - 1) - start)
                         If formula.Length > [stop] + 1 Then

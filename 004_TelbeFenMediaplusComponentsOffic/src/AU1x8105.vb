@@ -506,6 +506,7 @@ Class AU1x8105
             Tools.TraceHelp.FinTrace(Me.GetType().ToString, "Test")
             Throw jalralorExp
         Finally
+            If rec IsNot Nothing Then rec.Close()
             dbc = Nothing
             rec = Nothing
         End Try

@@ -379,6 +379,7 @@ Friend Class AU1x8107
             TraceHelp.FinTrace(Me.GetType().ToString(), "Test")
             Throw ex3
         Finally
+            If objRecordset IsNot Nothing Then objRecordset.Close()
             objRecordset = Nothing
         End Try
         TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")

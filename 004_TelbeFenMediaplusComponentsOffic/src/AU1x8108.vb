@@ -526,6 +526,7 @@ Friend Class AU1x8108
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "ModifDataSheet")
             Throw exception
         Finally
+            If db IsNot Nothing Then db.Close()
             db = Nothing
             DateModif = Nothing
         End Try

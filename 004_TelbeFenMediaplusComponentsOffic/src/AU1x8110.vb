@@ -347,6 +347,7 @@ Friend Class AU1x8110
 
     Public Overrides Function Test(ByRef result As TelbeFen.Mediaplus.Client.Plugin.Interfaces.AssignedUnit.Result) As AssignedUnit.ReadyState
         Dim myTableDef As Microsoft.Office.Interop.Access.Dao.TableDef = Nothing
+        Dim MyRecordset As Microsoft.Office.Interop.Access.Dao.Recordset = Nothing
         ' A new Result is created for every call. Score is set only on the passing path at the
         ' end, so every early return leaves it at its default.
         result = New TelbeFen.Mediaplus.Client.Plugin.Interfaces.AssignedUnit.Result()
@@ -371,7 +372,7 @@ Friend Class AU1x8110
             End If
 
             ' Verifier si l'etudiant a créer l'enregistrement avec la clé primaire = "B"
-            Dim MyRecordset As Microsoft.Office.Interop.Access.Dao.Recordset = ApplicationManager.Application.CurrentDb.OpenRecordset(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.Dao.RecordsetTypeEnum.dbOpenTable)
+            MyRecordset = ApplicationManager.Application.CurrentDb.OpenRecordset(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.Dao.RecordsetTypeEnum.dbOpenTable)
 
             ' Seek works only on a table-type recordset (dbOpenTable above) and only after
             ' Index is set. PrimaryKey is the name Access gives the primary-key index.
@@ -407,6 +408,10 @@ Friend Class AU1x8110
             Throw wae
         Finally
             ' Runs on every exit, including the early returns and rethrows above.
+            If MyRecordset IsNot Nothing Then
+                MyRecordset.Close()
+                MyRecordset = Nothing
+            End If
             myTableDef = Nothing
         End Try
         TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")

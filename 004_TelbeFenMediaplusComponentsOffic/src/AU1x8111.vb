@@ -505,6 +505,7 @@ Friend Class AU1x8111
             TraceHelp.FinTrace(Me.GetType.ToString, "DateEmpty")
             Throw wae
         Finally
+            If rs IsNot Nothing Then rs.Close()
             rs = Nothing
         End Try
 

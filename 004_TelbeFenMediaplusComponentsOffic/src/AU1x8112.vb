@@ -404,6 +404,7 @@ Friend Class AU1x8112
             Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "FindTown")
             Throw exc
         Finally
+            If rs IsNot Nothing Then rs.Close()
             rs = Nothing
         End Try
     End Function

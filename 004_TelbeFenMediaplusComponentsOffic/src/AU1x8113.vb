@@ -503,6 +503,7 @@ Friend Class AU1x8113
             TraceHelp.FinTrace(Me.GetType.ToString, System.Reflection.MethodInfo.GetCurrentMethod.Name)
             Throw (objNewExcep)
         Finally
+            If AccessRecordset IsNot Nothing Then AccessRecordset.Close()
             AccessRecordset = Nothing
         End Try
     End Function

@@ -117,6 +117,8 @@ Friend Class AU1x8117
 
                 ' Returns the failed initAU result to the caller as it is, without the later
                 ' checks.
+                FinTrace(Me.GetType().ToString(), "PreInit")
+
                 Return result
 
             End If

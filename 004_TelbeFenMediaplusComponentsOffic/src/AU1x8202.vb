@@ -104,6 +104,7 @@ Friend Class AU1x8202
             ret = My.Component.PreInit.initAU(Resources)
 
             If ret.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return ret
             End If
 

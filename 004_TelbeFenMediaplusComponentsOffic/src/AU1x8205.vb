@@ -69,7 +69,10 @@ Friend Class AU1x8205
 
 			' Active component environment
 			state = My.Component.PreInit.initAU(Resources)
-			If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return state
+			If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+				TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
+				Return state
+			End If
 
 			' Checks if the correct MediaPlus product is installed and initializes required paths
 			state = My.Component.PreInit.IsValidApplication()

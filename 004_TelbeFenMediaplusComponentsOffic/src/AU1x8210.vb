@@ -338,7 +338,12 @@ Friend Class AU1x8210
             Dim nbRecord As Integer
             ' The count is read through CurrentDb, so it reflects the working copy the user
             ' edited, not the source file.
-            nbRecord = My.Component.ApplicationManager.Application.CurrentDb().OpenRecordset(My.Component.Resources.AuResources.GetStringValue("var_tableContacts_Name")).RecordCount
+            Dim rsContacts = My.Component.ApplicationManager.Application.CurrentDb().OpenRecordset(My.Component.Resources.AuResources.GetStringValue("var_tableContacts_Name"))
+            Try
+                nbRecord = rsContacts.RecordCount
+            Finally
+                rsContacts.Close()
+            End Try
             ' Exactly 63 records passes; 62 and 64 both fail. A wrong count is a grading
             ' result, not a phase failure, so this still returns ok and the engine goes on to
             ' TestComplete. Score is not set on this path, only the feedback message.

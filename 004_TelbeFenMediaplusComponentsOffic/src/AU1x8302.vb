@@ -102,6 +102,7 @@ Class AU1x8302
                 ' initAU must succeed before the application type is checked. Any non-Ok state
                 ' stops PreInit before the working folder is emptied or any setting is saved.
                 If Not preInitAu.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                    TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                     Return preInitAu
                 End If
 

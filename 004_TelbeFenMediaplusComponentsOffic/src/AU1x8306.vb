@@ -439,11 +439,12 @@ Friend Class AU1x8306
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             Else
 
-                ' The learner passes only when LinkChildFields equals Var_FieldCode; any other
+                ' The learner passes only when LinkChildFields and LinkMasterFields both equal
+                ' Var_FieldCode; any other
                 ' value, including an empty link, gives Html_Response_B. The phase still
                 ' returns YES. A wrong answer is reported through result.Message, and Score
                 ' keeps its default.
-                If CType(subfrm, AccessInterop.SubForm).LinkChildFields <> My.Component.Resources.AuResources.GetStringValue("Var_FieldCode") Or CType(subfrm, AccessInterop.SubForm).LinkChildFields <> My.Component.Resources.AuResources.GetStringValue("Var_FieldCode") Then
+                If CType(subfrm, AccessInterop.SubForm).LinkChildFields <> My.Component.Resources.AuResources.GetStringValue("Var_FieldCode") Or CType(subfrm, AccessInterop.SubForm).LinkMasterFields <> My.Component.Resources.AuResources.GetStringValue("Var_FieldCode") Then
                     result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                     TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
                     Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)

@@ -305,6 +305,15 @@ Namespace Global.Microsoft.Office.Interop.Access
             End Set
         End Property
 
+        Public Property LinkMasterFields As String
+            Get
+                Return GetValue(Of String)("LinkMasterFields", "")
+            End Get
+            Set(value As String)
+                SetValue("LinkMasterFields", value)
+            End Set
+        End Property
+
 
         ''' <summary>A datasheet's column: the current record's value; else the control's value.</summary>
         Public Property Value As Object

@@ -512,6 +512,8 @@ Friend Class AU1x8307
             TraceHelp.FinTrace(Me.GetType.ToString(), "Test")
             Throw wae
         Finally
+            If tableCommandeRecord IsNot Nothing Then tableCommandeRecord.Close()
+            If tableLigneCommandeRecord IsNot Nothing Then tableLigneCommandeRecord.Close()
             tableCommandeRecord = Nothing
             tableLigneCommandeRecord = Nothing
         End Try

@@ -79,6 +79,7 @@ Friend Class AU1x8401
             'Pre init des ressources
             oReadyState = My.Component.PreInit.initAU(Resources)
             If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return oReadyState
             End If
 

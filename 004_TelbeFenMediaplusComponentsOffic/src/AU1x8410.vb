@@ -431,10 +431,10 @@ Friend Class AU1x8410
                 ' If that closing fails, its own result is returned instead. Any other non-Ok
                 ' state returns at once without closing anything.
                 If result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
-                    result = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-                    If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                    Dim closeResult As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
+                    If closeResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-                        Return result
+                        Return closeResult
                     End If
                 End If
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -405,8 +405,6 @@ Friend Class AU1x8420
         Try
 
             Section = My.Component.ApplicationManager.Application.Reports(My.Component.Resources.AuResources.GetStringValue("Var_Report")).Section(AcSection.acGroupLevel1Header)
-            Section.InSelection = True
-            CType(Section.Controls(My.Component.Resources.AuResources.GetStringValue("Var_Label1Name")), Microsoft.Office.Interop.Access.Label).InSelection = True
 
             For L = 0 To Section.Controls.Count - 1
 

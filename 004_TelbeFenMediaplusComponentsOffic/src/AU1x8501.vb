@@ -102,6 +102,7 @@ Partial Friend Class AU1x8501
             ' A non-Ok state is returned to the host as is, and the remaining preparation
             ' steps are skipped.
             If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(MyClass.[GetType]().ToString(), "PreInit")
                 Return returnValue
             End If
 

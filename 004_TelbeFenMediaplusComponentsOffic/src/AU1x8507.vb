@@ -222,12 +222,12 @@ Friend Class AU1x8507
                     setCustomMarginValue("CustomLeftMargin", 720090)
                 End If
             End If
-            ' The saved right-margin value is tested here, but the write below targets
-            ' CustomLeftMargin.
+            ' The saved right-margin value is tested here, and the write below targets
+            ' CustomRightMargin.
             If userParameters.regCustomRightMargin_Value <> -1 Then
                 If userParameters.regCustomRightMargin_Value = 360045 Then
                     ' when it is equal to this value it's an indicator that the key didn't exist in regeditexists->  we set the value to the default one
-                    setCustomMarginValue("CustomLeftMargin", 720090)
+                    setCustomMarginValue("CustomRightMargin", 720090)
                 End If
             End If
 

@@ -53,6 +53,7 @@ Friend Class AU1x8601
             ' Pré-initialisation de l'UA
             oStateResult = My.Component.PreInit.initAU(Me.Resources)
             If CType(Not oStateResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok, Boolean) Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return oStateResult
             End If
 

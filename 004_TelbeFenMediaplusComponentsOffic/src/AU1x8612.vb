@@ -460,12 +460,10 @@ Friend Class AU1x8612
             ' With a single column, its value must match var_countDept, compared
             ' case-insensitively.
             If tempControls.Count = 1 Then
-                If Not TypeOf tempControls.Item(0) Is Microsoft.Office.Interop.Access.TextBox Then
-                    If CType(tempControls.Item(0), Microsoft.Office.Interop.Access._Textbox).Name.ToLower <> My.Component.Resources.AuResources.GetStringValue("var_fieldCount_Name").ToLower Then
-                        result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
-                        TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                        Return New AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
-                    End If
+                If Not TypeOf tempControls.Item(0) Is Microsoft.Office.Interop.Access.TextBox OrElse CType(tempControls.Item(0), Microsoft.Office.Interop.Access._Textbox).Name.ToLower <> My.Component.Resources.AuResources.GetStringValue("var_fieldCount_Name").ToLower Then
+                    result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
+                    TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
+                    Return New AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
                 If CType(tempControls.Item(0), Microsoft.Office.Interop.Access._Textbox).Value.ToString.ToLower <> My.Component.Resources.AuResources.GetStringValue("var_countDept").ToLower Then
                     result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")

@@ -357,7 +357,7 @@ Friend Class AU1x8616
             Dim leftText As String = SQLText.Substring(0, SQLText.IndexOf(" from"))
 
             'Une requète avec un Insert Case est utilisée pour la création de la table 
-            If Not leftText.Contains(String.Format(" into {0}", CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_tableCreate_Name").ToLower)) Then
+            If Not (leftText.EndsWith(String.Format(" into {0}", CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_tableCreate_Name").ToLower)) OrElse leftText.Contains(String.Format(" into {0} ", CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_tableCreate_Name").ToLower))) Then
                 result.Message = CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
                 Return New ReadyState(ReadyState.EnuReadyState.Ok)

@@ -507,7 +507,7 @@ Namespace My.Component
                     msg.Title = AuResources.GetStringValue("MessageBox_Title_Warning")
                     msg.Buttons = MessageBoxButtons.OK
                     msg.Icon = MessageBoxIcon.Exclamation
-                    TraceHelp.FinTrace("PreTest", "isTableViewOk", "ShowDialogAndStartAgain")
+                    TraceHelp.FinTrace("PreTest", "isTableViewOk", "ShowDialogAndWaitForManualAction")
                     Return New ReadyState(ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction, msg)
                 End If
 

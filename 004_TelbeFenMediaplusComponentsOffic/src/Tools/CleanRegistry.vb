@@ -203,7 +203,11 @@ Namespace Tools
               workkey = parentKey.OpenSubKey(regName)
 
               If workkey IsNot Nothing Then
+                If targetKey IsNot Nothing Then
+                  targetKey.Close()
+                End If
                 targetKey = workkey.OpenSubKey(targetKeyName, True)
+                workkey.Close()
               End If
 
             End If
@@ -215,6 +219,10 @@ Namespace Tools
         Trace.TraceError("Error : " & ex.Message)
         TraceHelp.FinTrace(Me.GetType.ToString, "GetSubKey")
         Return targetKey
+      Finally
+        If parentKey IsNot Nothing Then
+          parentKey.Close()
+        End If
       End Try
 
     End Function
@@ -293,6 +301,7 @@ Namespace Tools
     Private Sub RestoreKey(ByVal targetKey As Microsoft.Win32.RegistryKey, ByVal oldValues As List(Of RegistryValue))
 
       Dim number As Integer = 0
+      Dim numbers As New Dictionary(Of String, Integer)
       Dim value As RegistryValue
 
       TraceHelp.DebutTrace(Me.GetType.ToString, "RestoreKey")
@@ -300,10 +309,15 @@ Namespace Tools
       Try
         For i As Integer = 0 To oldValues.Count - 1
 
-          number += 1
           value = oldValues(i)
+          If numbers.ContainsKey(value.Name) Then
+            number = numbers(value.Name) + 1
+          Else
+            number = 1
+          End If
+          numbers(value.Name) = number
 
-          ' Each entry gets its position in the sorted list as its number, e.g. kept Item 1 and
+          ' Each entry gets its position among the sorted entries sharing its prefix as its number, e.g. kept Item 1 and
           ' Item 3 become Item 1 and Item 2.
           targetKey.SetValue(value.Name & number.ToString, value.Value)
 

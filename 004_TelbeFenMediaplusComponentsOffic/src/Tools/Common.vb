@@ -159,7 +159,7 @@ Namespace Tools
     ''' list is always empty.
     ''' </summary>
     Public Function getFields103(ByVal tableName As String, ByVal parameter As paramField, Optional ByVal testInitComplete As Boolean = False) As List(Of Object())
-      Dim table As Dao.TableDef = My.Component.ApplicationManager.Application.CurrentDb.TableDefs.Item(tableName)
+      Dim table As Dao.TableDef = Nothing
       Dim result As New List(Of Object())
 
       table = getTable(tableName)
@@ -241,6 +241,7 @@ Namespace Tools
                     ' Both paths go through Uri and lowercase, so a window location and a file
                     ' path compare in the same form.
                     If System.IO.Path.GetFileNameWithoutExtension(window.FullName).ToLower = "explorer" _
+                     AndAlso Not String.IsNullOrEmpty(window.LocationURL) _
                      AndAlso New System.Uri(window.LocationURL).AbsoluteUri.ToLower = New System.Uri(dirInfo.FullName).AbsoluteUri.ToLower Then
                       window.Quit()
                       Exit For

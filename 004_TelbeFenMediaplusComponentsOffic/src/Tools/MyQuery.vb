@@ -62,7 +62,7 @@ Public Class MyQuery
                     ' Adding 4 skips " as " itself, leaving only the alias.
                     ListeFields.Add(Fields.Substring(Fields.IndexOf(" as ") + 4))
                 Else
-                    ListeFields.Add(Fields)
+                    ListeFields.Add(Fields.Trim)
                 End If
             Next
             Return ListeFields
@@ -121,7 +121,7 @@ Public Class MyQuery
             ' Enleve les champs pivot
             If Not table.Contains(".") And table <> "" Then
                 ' Enleve les doublons
-                If Not ListSQLTables.Contains(table) Then
+                If Not ListSQLTables.Contains(table.Trim) Then
                     ListSQLTables.Add(table.Trim)
                 End If
             End If
@@ -141,9 +141,9 @@ Public Class MyQuery
         ListeSortsName.AddRange(Sort.Split(","c))
         For Each NomChamp As String In ListeSortsName
             If NomChamp.Contains(" desc") Then
-                ListeSorts.Add(New String() {NomChamp.Replace(" desc", ""), "desc"})
+                ListeSorts.Add(New String() {NomChamp.Replace(" desc", "").Trim, "desc"})
             Else
-                ListeSorts.Add(New String() {NomChamp, "asc"})
+                ListeSorts.Add(New String() {System.Text.RegularExpressions.Regex.Replace(NomChamp.Trim, " asc$", ""), "asc"})
             End If
         Next
         TraceHelp.FinTrace(Me.GetType.ToString, "getSorts")
@@ -254,6 +254,8 @@ Public Class MyQuery
 
         Dim ListeCriteria() As String = System.Enum.GetNames(GetType(eSQLCriteria))
         For Each Criteria As String In ListeCriteria
+            CriteriaspartSQL = SQLCriteriaString
+            idx_Debut_Critere = 0
             While CriteriaspartSQL.ToLower.IndexOf(" " & Criteria.ToLower.Replace("e_", "") + " ") <> -1
                 ' coupe tout ce qui suit le groupe difference avec la cond where
                 CriteriaspartSQL = CriteriaspartSQL.Substring(CriteriaspartSQL.ToLower.IndexOf(" " & Criteria.ToLower.Replace("e_", "") + " "))
@@ -264,7 +266,7 @@ Public Class MyQuery
                 ListeCriterias.Add(New Object() {SQLCriteriaString.ToLower.IndexOf(CriteriaspartSQL.ToLower) - 1, SQLCriteriaString.Substring(idx_Debut_Critere, (idx_Fin_Critere - idx_Debut_Critere) + 1), Criteria.Replace("e_", "")})
                 ' coupe la chaine SQL
                 CriteriaspartSQL = CriteriaspartSQL.Substring(CriteriaspartSQL.ToLower.IndexOf(" " & Criteria.ToLower.Replace("e_", "") + " ") + Criteria.Replace("e_", "").Length + 2)
-                idx_Debut_Critere = idx_Fin_Critere
+                idx_Debut_Critere = idx_Fin_Critere + Criteria.Replace("e_", "").Length + 3
             End While
         Next
         'Ajoute le dernier critere 
@@ -277,6 +279,15 @@ Public Class MyQuery
 
         ' Trier le tableaux par ordre d' d index
         ListeCriterias.Sort(New sortByIndex())
+        ' Each criterion runs from just past the previous connector up to its own index.
+        For i As Integer = 0 To ListeCriterias.Count - 1
+            idx_Debut_Critere = 0
+            If i > 0 Then
+                idx_Debut_Critere = CInt(ListeCriterias.Item(i - 1)(0)) + ListeCriterias.Item(i - 1)(2).ToString.Length + 3
+            End If
+            idx_Fin_Critere = Math.Min(CInt(ListeCriterias.Item(i)(0)), SQLCriteriaString.Length - 1)
+            ListeCriterias.Item(i)(1) = SQLCriteriaString.Substring(idx_Debut_Critere, idx_Fin_Critere - idx_Debut_Critere + 1)
+        Next
 
         getCriteriasInCondition = New List(Of String())
         For i As Integer = 0 To ListeCriterias.Count - 1

@@ -42,6 +42,13 @@ Public Class Word2013Context
     Return toReturn
   End Function
 
+  Private Sub DisposeProcesses(ByVal ProcList As Process())
+    If ProcList Is Nothing Then Return
+    For Each proc As Process In ProcList
+      proc.Dispose()
+    Next
+  End Sub
+
   ''' <summary>
   ''' Pre-run Microsoft Word until it has written its user settings in HKCU
   ''' </summary>
@@ -60,6 +67,7 @@ Public Class Word2013Context
     ' Blocks, checking every 500 ms, until a WINWORD process shows up in this session.
     Do
       System.Threading.Thread.Sleep(500)
+      DisposeProcesses(plist)
       plist = System.Diagnostics.Process.GetProcessesByName("WINWORD", ".")
       nbProc = CountProcess(plist)
     Loop While nbProc <= 0
@@ -72,15 +80,23 @@ Public Class Word2013Context
     Loop While Not wordReady
 
     ' CloseMainWindow asks the window to close; it does not kill the process.
-    plist(0).CloseMainWindow()
+    For Each proc As Process In plist
+      If proc.SessionId = System.Diagnostics.Process.GetCurrentProcess.SessionId Then
+        proc.CloseMainWindow()
+        Exit For
+      End If
+    Next
 
     ' Returns only when no WINWORD process is left in this session, and that includes copies the
     ' user opened.
     Do
       System.Threading.Thread.Sleep(500)
+      DisposeProcesses(plist)
       plist = System.Diagnostics.Process.GetProcessesByName("WINWORD", ".")
       nbProc = CountProcess(plist)
     Loop While nbProc <> 0
+    DisposeProcesses(plist)
+    p.Dispose()
   End Sub
 
   ''' <summary>

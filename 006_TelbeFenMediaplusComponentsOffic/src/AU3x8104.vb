@@ -292,7 +292,7 @@ Friend Class AU3x8104
             Throw
         Catch ex As Exception
             Dim exc As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
-            exc.ErrorNumber = enuExceptionNumber.AU3x8104_Test_Error
+            exc.ErrorNumber = enuExceptionNumber.AU3x8104_PreTest_Error
             System.Diagnostics.Trace.TraceError("Error : " & exc.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw exc

@@ -309,7 +309,7 @@ Friend Class AU3x8114
          TraceHelp.FinTrace(Me.GetType.ToString, "GreenTextOK")
          Throw
       Catch ex As Exception
-         Dim wae As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant l'appel de GreenText de la classe : " & Me.GetType.ToString)
+         Dim wae As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant l'appel de GreenText de la classe : " & Me.GetType.ToString, ex)
          wae.ErrorNumber = TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.AU3x8114.enuExceptionNumber.AU3x8114_GreenTextOK_Error
          Trace.TraceError("Error : " & wae.ToString)
          TraceHelp.FinTrace(Me.GetType.ToString, "GreenTextOK")

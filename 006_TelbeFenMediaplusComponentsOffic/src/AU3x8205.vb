@@ -397,6 +397,7 @@ Friend Class AU3x8205
             oWindowsApplicationException.ErrorNumber = enuExceptionNumber.AU3x8205_HasBravoManip_Error
             Trace.TraceError("Error : " & oWindowsApplicationException.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "HasBravoManip")
+            Throw oWindowsApplicationException
         End Try
 
     End Function

@@ -328,6 +328,7 @@ Friend Class AU3x8211
             wae.ErrorNumber = enuExceptionNumber.AU3x8211_HasBravoManip_Error
             Trace.TraceError("Error : " & wae.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "HasBravoManip")
+            Throw wae
         End Try
 
     End Function

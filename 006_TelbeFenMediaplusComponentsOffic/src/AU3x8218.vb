@@ -129,6 +129,7 @@ Friend Class AU3x8218
         Finally
             fi = Nothing
         End Try
+        TraceHelp.FinTrace(Me.GetType.ToString, "Init")
         Return MyBase.Init
     End Function 'Init
 #End Region 'Init

@@ -351,9 +351,11 @@ Friend Class AU3x8309 : Inherits AssignedUnitModel
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return closeRetour
                     End If
+                    DeleteJalralorDictionary()
+                    ResetRegistry()
                 End If
-                ' On any early return the dictionary file and registry entries stay as Init
-                ' left them.
+                ' On any other early return the dictionary file and registry entries stay as
+                ' Init left them.
                 Return retour
             End If
 

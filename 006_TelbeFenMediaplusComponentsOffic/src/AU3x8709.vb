@@ -281,6 +281,7 @@ Friend Class AU3x8709
             Dim windowsException As WindowsApplicationException = New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType().ToString(), ex)
             windowsException.ErrorNumber = CInt(enuExceptionNumber.AU3x8709_PreTest_Error)
             Trace.TraceError("Error : " & windowsException.ToString())
+            TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
             Throw windowsException
         End Try
 

@@ -280,8 +280,9 @@ Friend Class AU3x8901 : Inherits AssignedUnitModel
         Catch ex As Exception
             Dim wae As New WindowsApplicationException("Une erreur est survenue dans la fonction GetBlogDocument : " & Me.GetType.ToString, ex)
             wae.ErrorNumber = enuExceptionNumber.AU3x8901_GetBlogDocument_Error
+            Trace.TraceError("Error : " & wae.ToString)
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "GetBlogDocument")
-            Return Nothing
+            Throw wae
         End Try
     End Function
 #End Region

@@ -70,7 +70,7 @@ Friend Class AU3x8904
 
             ' The folder is emptied before Init copies into it. A validation failure returns
             ' earlier, so the folder is untouched then.
-            cTools.EmptyTheFolder(Paths(Resources))
+            cTools.EmptyTheFolder(Paths.WorkingFolder(Resources))
 
             pTools.CommonTasks(MyBase.Resources.ApplicationProcessName, MyBase.Resources)
 

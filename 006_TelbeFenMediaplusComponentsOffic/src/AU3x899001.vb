@@ -197,9 +197,9 @@ Friend Class AU3x899001
             ' to True, otherwise 0. A value CBool cannot convert ends up wrapped with the Test
             ' error number.
             result.Score = If(CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "Bravo")), 100, 0)
-            ' This is read on every run, although only the failing branch uses it. A value
-            ' that cannot convert therefore fails the test even when the score is 100.
-            Dim bolNoCheck As Boolean = CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "NoCheck"))
+            ' This is read only when the score is not 100, since only the failing branch
+            ' uses it.
+            Dim bolNoCheck As Boolean = (result.Score <> 100) AndAlso CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "NoCheck"))
 
             If result.Score = 100 Then
 

@@ -82,7 +82,7 @@ Friend Class AU3x899006
 
             ' The URL checked here is built from the same reference and html file name that
             ' Init later sets as the content path.
-            loopResult = My.Component.PreInit.IsHtmlFileExist(clsCommon.CombineUrl(Paths.BaseAnimatedAusUri, Resources.GetStringValue("Var_MES_Reference"), Resources.GetStringValue("HtmlContainer_FileName_MES")), Resources)
+            loopResult = My.Component.PreInit.IsHtmlFileExist(clsCommon.CombineUrl(Paths.BaseAnimatedAusUri, Resources.GetStringValue("Var_MES_Reference"), Resources.GetBaseStringValue("HtmlContainer_FileName_MES")), Resources)
 
             ' Any state other than Ok is returned as is. The html container is then not opened
             ' and MyBase.PreInit is not called.

@@ -443,14 +443,15 @@ Friend NotInheritable Class PreInit
                     TraceHelp.FinTrace("PreInit", "IsValidApplication", "ShowDialogAndImmediateExit")
                     Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndImmediateExit, messageShow)
                 Else
-                    ' The first key is closed before the second is opened; only the success path
-                    ' closes regKey2.
+                    ' The first key is closed before the second is opened; regKey2 is closed on
+                    ' both paths when it was opened.
                     regKey.Close()
                     regKey2 = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(resources.GetStringValue("var_registryPath_UserInfo"))
                     ' A missing UserInfo key and a missing UserName value give the same
                     ' General_Message_H as a missing Word key.
                     If regKey2 Is Nothing OrElse regKey2.GetValue("UserName") Is Nothing Then
                         ' Pas de réel userInfo donc html impossible à génerer
+                        If Not regKey2 Is Nothing Then regKey2.Close()
                         messageShow = New MessageBoxContent
                         messageShow.Message = resources.GetStringValue("General_Message_H")
                         messageShow.Title = resources.GetStringValue("MessageBox_Title_Warning")

@@ -14,20 +14,20 @@ Public Class Folder
     Private Const CWM_GETPATH As Integer = WM_USER + 12
     Private Const CWM_SETPATH As Long = WM_USER + 16
     Public Structure OSVERSIONINFO
-        Dim dwOSVersionInfoSize As Long
-        Dim dwMajorVersion As Long
-        Dim dwMinorVersion As Long
-        Dim dwBuildNumber As Long
-        Dim dwPlatformId As Long
-        Dim szCSDVersion As String
+        Dim dwOSVersionInfoSize As Integer
+        Dim dwMajorVersion As Integer
+        Dim dwMinorVersion As Integer
+        Dim dwBuildNumber As Integer
+        Dim dwPlatformId As Integer
+        <System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.ByValTStr, SizeConst:=128)> Dim szCSDVersion As String
     End Structure
-    Public Declare Function GetVersionEx Lib "kernel32" Alias "GetVersionExA" (lpVersionInformation As OSVERSIONINFO) As Long
-    Public Declare Function PostMessage Lib "user32" Alias "PostMessageA" (ByVal hwnd As Long, ByVal wMsg As Long, ByVal wParam As Long, ByVal lParam As Long) As Long
-    Private Declare Function GetWindowThreadProcessId Lib "user32" (ByVal hwnd As Long, lpdwProcessId As Long) As Long
-    Private Declare Function GetCurrentProcessId Lib "kernel32" () As Long
-    Public Declare Function SendMessage Lib "user32" Alias "SendMessageA" (ByVal hwnd As Long, ByVal wMsg As Long, ByVal wParam As Long, ByVal lParam As Integer) As Long
-    Private Declare Function GetWindowText Lib "user32.dll" Alias "GetWindowTextA" (ByVal hwnd As Long, ByVal lpString As String, ByVal cch As Long) As Long
-    Private Declare Function TranslateURLA Lib "url.dll" (ByVal pcszURL As String, ByVal dwInFlags As Long, ByVal ppszTranslatedURL As Long) As Long
+    Public Declare Function GetVersionEx Lib "kernel32" Alias "GetVersionExA" (ByRef lpVersionInformation As OSVERSIONINFO) As Integer
+    Public Declare Function PostMessage Lib "user32" Alias "PostMessageA" (ByVal hwnd As Integer, ByVal wMsg As Integer, ByVal wParam As Integer, ByVal lParam As Integer) As Integer
+    Private Declare Function GetWindowThreadProcessId Lib "user32" (ByVal hwnd As Integer, lpdwProcessId As Integer) As Integer
+    Private Declare Function GetCurrentProcessId Lib "kernel32" () As Integer
+    Public Declare Function SendMessage Lib "user32" Alias "SendMessageA" (ByVal hwnd As Integer, ByVal wMsg As Integer, ByVal wParam As Integer, ByVal lParam As Integer) As Integer
+    Private Declare Function GetWindowText Lib "user32.dll" Alias "GetWindowTextA" (ByVal hwnd As Integer, ByVal lpString As String, ByVal cch As Integer) As Integer
+    Private Declare Function TranslateURLA Lib "url.dll" (ByVal pcszURL As String, ByVal dwInFlags As Integer, ByRef ppszTranslatedURL As Long) As Integer
     Private Declare Function lstrcpy Lib "kernel32.dll" Alias "lstrcpyA" (ByVal lpString1 As String, ByVal lpString2 As Integer) As String
     Private Declare Function SHAllocShared Lib "Shell32" Alias "#520" (ByVal pv As Long, ByVal cb As Long, ByVal pid As Long) As Long
     Private Declare Function SHFreeShared Lib "Shell32" Alias "#523" (ByVal hMem As Long, ByVal pid As Long) As Long
@@ -142,7 +142,7 @@ Public Class Folder
             Else
                 ' The first two bytes of the list are the first item's cb, so adding them to the
                 ' buffer address gives the address just past that item.
-                CopyMemory(IDS, b(0), 2)
+                IDS = BitConverter.ToUInt16(b, 0)
                 IDS = IDS + VarPtr(b(0))
             End If
             ' ID takes the two-byte cb of the chosen item; its text is read from 8 bytes into the
@@ -159,7 +159,7 @@ ByPass:
     Public Function IsWindowsNT() As Boolean
         Dim OSV As New OSVERSIONINFO
         ' The size field must be set before GetVersionEx fills the structure.
-        OSV.dwOSVersionInfoSize = Len(OSV)
+        OSV.dwOSVersionInfoSize = System.Runtime.InteropServices.Marshal.SizeOf(OSV)
         GetVersionEx(OSV)
         ' Platform ID 2 is the NT platform.
         If OSV.dwPlatformId = 2 Then

@@ -378,11 +378,15 @@ Public Class Registry
                         ActiveDirectoryKey = CurrentUserKey.OpenSubKey(keyNameArray(i))
 
                         If ActiveDirectoryKey IsNot Nothing Then
+                            If sk IsNot Nothing Then sk.Close()
                             sk = ActiveDirectoryKey.OpenSubKey(targetKeyName, True)
+                            ActiveDirectoryKey.Close()
                         End If
 
                     End If
                 Next
+
+                CurrentUserKey.Close()
 
             End If
             TraceHelp.FinTrace(Me.GetType().ToString(), "GetSubKey")
@@ -437,6 +441,7 @@ Public Class Registry
                                 UserKey.DeleteSubKey(s)
                             End If
                         End If
+                        CurrentKey.Close()
                     End If
                 Next
                 ' close
@@ -484,10 +489,12 @@ Public Class Registry
                 If setValue = -1 Then
                     ' Get
                     If recentFileKey.GetValue("Max Display") IsNot Nothing Then
-                        Return CInt(recentFileKey.GetValue("Max Display").ToString())
+                        maxDisplayRecentFiles = CInt(recentFileKey.GetValue("Max Display").ToString())
                     Else
-                        Return DEFAULT_MAX_RECENT_FILES
+                        maxDisplayRecentFiles = DEFAULT_MAX_RECENT_FILES
                     End If
+                    recentFileKey.Close()
+                    Return maxDisplayRecentFiles
                 Else
                     ' Set
                     recentFileKey.SetValue("Max Display", setValue, RegistryValueKind.DWord)

@@ -541,6 +541,7 @@ Friend Class AU2x8114
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "RestoreDictionnaries")
             Throw winEx
         Finally
+            If regkey IsNot Nothing Then regkey.Close()
             regkey = Nothing
             regValList = Nothing
         End Try
@@ -591,12 +592,13 @@ Friend Class AU2x8114
 
             ' The dictionary is read as UTF-16 (Encoding.Unicode) and written back with the
             ' same encoding, so the file keeps its encoding after the rewrite.
-            Dim fluxlecture As New StreamReader(FileDico, Encoding.Unicode)
-            sDicoContents = fluxlecture.ReadToEnd()
-            fluxlecture.Close()
+            Using fluxlecture As New StreamReader(FileDico, Encoding.Unicode)
+                sDicoContents = fluxlecture.ReadToEnd()
+                fluxlecture.Close()
+            End Using
 
             'Remove eol specific to environmenent
-            sDicoContents.Replace(vbLf, "")
+            sDicoContents = sDicoContents.Replace(vbLf, "")
 
             For iIndex = 0 To WordsToDelete.Length - 1
                 'Suppression des mots ajoutes par l'apprenant
@@ -604,12 +606,16 @@ Friend Class AU2x8114
                 sDicoContents = sDicoContents.Replace(WordsToDelete(iIndex) + vbCr, "")
             Next
 
+            ' Each word is written back with its CR LF, as Office writes its dictionaries.
+            sDicoContents = sDicoContents.Replace(vbCr, vbCrLf)
+
             'Ouvrir le fichier dictionnaire personnel et mise a blanc
-            Dim fluxeEcriture As New StreamWriter(FileDico, False, Encoding.Unicode)
-            ' The writer was opened with append set to False, so the file is replaced by the
-            ' filtered content rather than added to.
-            fluxeEcriture.Write(sDicoContents)
-            fluxeEcriture.Close()
+            Using fluxeEcriture As New StreamWriter(FileDico, False, Encoding.Unicode)
+                ' The writer was opened with append set to False, so the file is replaced by the
+                ' filtered content rather than added to.
+                fluxeEcriture.Write(sDicoContents)
+                fluxeEcriture.Close()
+            End Using
 
         Catch winEx As WindowsApplicationException
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "DeleteDicoWords")

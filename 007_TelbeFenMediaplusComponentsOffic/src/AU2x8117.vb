@@ -355,7 +355,7 @@ Friend Class AU2x8117
    e.ErrorNumber = enuExceptionNumber.AU2x8117_slideshowok_error
    Trace.TraceError("Error : " & e.ToString)
    Tracehelp.FinTrace(Me.GetType().ToString(), System.Reflection.MethodInfo.GetCurrentMethod().Name)
-   Throw ex
+   Throw e
   End Try
  End Function
 #End Region

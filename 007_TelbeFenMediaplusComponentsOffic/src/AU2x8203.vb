@@ -528,7 +528,7 @@ Friend Class AU2x8203
       p_up.ErrorNumber = enuExceptionNumber.AU2x8203_istextrewrite_error
       Trace.TraceError("Error : " & p_up.ToString)
       Tracehelp.FinTrace(Me.GetType.ToString, "IsTextRewrite")
-      Throw ex
+      Throw p_up
     Finally
       xmlDoc = Nothing
       nsmgr = Nothing

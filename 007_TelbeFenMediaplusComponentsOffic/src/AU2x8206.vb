@@ -276,6 +276,7 @@ Friend Class AU2x8206
             ' Receives the paragraph count recorded in InitComplete from slide 3, shape 2.
             ready = My.Component.PreTest.IsNumberparagraphOK(Me.Resources, presentation, 3, shapeStateJALRALOR2_3.ShapeIndex, userParameters.NumberParagraph)
             If ready.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                Tools.Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return ready
             End If
 

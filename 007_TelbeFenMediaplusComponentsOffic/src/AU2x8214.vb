@@ -751,6 +751,7 @@ Friend Class AU2x8214
             Throw
         Catch ex As Exception
             Dim oExceptionEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la fonction ReInitView", ex)
+            oExceptionEx.ErrorNumber = enuExceptionNumber.AU2x8214_reinitview_error
             Diagnostics.Trace.TraceError("Error : " & oExceptionEx.ToString)
             Tracehelp.FinTrace(Me.GetType.ToString(), "ReInitView")
             Throw oExceptionEx

@@ -633,8 +633,8 @@ Friend Class AU2x8215
             Next
 
             ' Walks the candidates backwards so that RemoveAt(i) does not shift the ones still
-            ' to be checked. Each candidate resets isFoundWith2Shape to True, so the flag
-            ' reflects the candidate checked most recently.
+            ' to be checked. After the walk, isFoundWith2Shape is True when at least one
+            ' candidate survived.
             For i As Integer = listCustLayout.Count - 1 To 0 Step -1
 
                 isFoundWith2Shape = True
@@ -658,6 +658,8 @@ Friend Class AU2x8215
                 Loop Until j > 4
 
             Next
+
+            isFoundWith2Shape = listCustLayout.Count > 0
 
             ''on parcours la collection
             For Each pres As PowerPointInterop.Presentation In listCustLayout

@@ -391,6 +391,7 @@ Friend Class AU2x8309
                 If lReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then 'Dossier employé non trouvé
                     Dim ValState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
                     If ValState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return ValState
                     End If

@@ -404,6 +404,7 @@ Friend Class AU2x8311
                                 textEffect = presentation.Slides(1).Shapes.Item(i).TextEffect
                             Catch ex As Exception
                                 presShp.WordArtExist = False
+                                Continue For
                             End Try
                             presShp.WordArtExist = True
                             ' The text is kept as read, carriage returns included. This is the

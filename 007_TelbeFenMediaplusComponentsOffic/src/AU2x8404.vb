@@ -436,6 +436,8 @@ Friend Class AU2x8404
 
                     If CloseReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
+                        My.Component.TestComplete.RestoreParamApplication(Me.userParameters)
+
                         Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
 
                         Return CloseReadyState
@@ -625,7 +627,7 @@ Friend Class AU2x8404
                     ' contrôle 3D
                     If ((ZXChartAxeNode.SelectSingleNode("c:delete", ZXmlNamespaceManager) IsNot Nothing AndAlso ZXChartAxeNode.SelectSingleNode("c:delete", ZXmlNamespaceManager).GetAttribute("val", "") <> "0") _
                         Or (ZYChartAxeNode.SelectSingleNode("c:delete", ZXmlNamespaceManager) IsNot Nothing AndAlso ZYChartAxeNode.SelectSingleNode("c:delete", ZXmlNamespaceManager).GetAttribute("val", "") <> "0") _
-                        Or (ZSChartAxeNode.SelectSingleNode("c:delete", ZXmlNamespaceManager) IsNot Nothing AndAlso ZSChartAxeNode.SelectSingleNode("c:delete", ZXmlNamespaceManager).GetAttribute("val", "") <> "1")) Then
+                        Or (ZSChartAxeNode IsNot Nothing AndAlso ZSChartAxeNode.SelectSingleNode("c:delete", ZXmlNamespaceManager) IsNot Nothing AndAlso ZSChartAxeNode.SelectSingleNode("c:delete", ZXmlNamespaceManager).GetAttribute("val", "") <> "1")) Then
 
                         Tracehelp.FinTrace(Me.GetType.ToString(), "GetGraphInformation", "False -> c:delete+val")
 
@@ -716,7 +718,7 @@ Friend Class AU2x8404
 
             Tracehelp.FinTrace(Me.GetType.ToString(), "GetGraphInformation")
 
-            Throw ex2
+            Throw AU2x8404Exception
 
         Finally
 

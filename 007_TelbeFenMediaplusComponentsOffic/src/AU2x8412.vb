@@ -245,6 +245,7 @@ Friend Class AU2x8412
             ' checking it first.
             OReadyState = My.Component.PreTest.ObjectDeletedOrAdded(Resources, presentation, 2, "JALRALOR2", True, 1, Resources.GetBaseStringValue("Var_ObjectName2"))
             If OReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                Tracehelp.FinTrace(Me.[GetType]().ToString(), "PreTest")
                 Return OReadyState
             End If
 

@@ -359,6 +359,7 @@ Friend Class AU2x8503
                 ' The hidden presentation must be closed on every return path, or it stays open
                 ' inside PowerPoint.
                 appliedPresentation.Close()
+                appliedPresentation = Nothing
                 Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             If Not isThemeFontSchemeOK Then
@@ -366,10 +367,12 @@ Friend Class AU2x8503
                 result.Message = CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_C")
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
                 appliedPresentation.Close()
+                appliedPresentation = Nothing
                 Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             appliedPresentation.Close()
+            appliedPresentation = Nothing
 
             ' Reached only when the file exists, the template matches and both the colors and the
             ' fonts pass.
@@ -387,7 +390,11 @@ Friend Class AU2x8503
             Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test")
             Throw cAppEx
         Finally
-            ' This only drops the local reference. Closing is done on the return paths above.
+            ' Closes the hidden presentation when no path above has closed it, then drops the
+            ' local reference.
+            If appliedPresentation IsNot Nothing Then
+                appliedPresentation.Close()
+            End If
             appliedPresentation = Nothing
         End Try
 

@@ -338,6 +338,7 @@ Friend Class AU2x8522
                     'Fermer tous les fichiers qui sont ouverts dans la classe
                     Dim returnStateFiles As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If returnStateFiles.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return returnStateFiles
                     End If

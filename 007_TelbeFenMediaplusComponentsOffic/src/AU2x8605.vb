@@ -347,7 +347,7 @@ Friend Class AU2x8605
 			' can be read.
 			If oPresentation.Windows.Count = 0 Then
 				ppDocument = oPresentation.NewWindow()
-				ppDocument.WindowState = System.Windows.Forms.FormWindowState.Maximized
+				ppDocument.WindowState = Ppt.PpWindowState.ppWindowMinimized
 			Else
 				ppDocument = oPresentation.Windows(1)
 			End If

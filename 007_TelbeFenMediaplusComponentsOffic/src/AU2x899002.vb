@@ -54,7 +54,7 @@ Friend Class AU2x899002
         Try
             ' The URL is built from the base animated URI, the Var_MES_Reference folder and the
             ' HTML file name.
-            Dim riReadStateChekingFileReference As ReadyState = My.Component.PreInit.IsHtmlFileExist(Common.CombineUrl(Paths.BaseAnimatedAusUri, Resources.GetStringValue("Var_MES_Reference"), Resources.GetStringValue("HtmlContainer_FileName_MES")), Resources)
+            Dim riReadStateChekingFileReference As ReadyState = My.Component.PreInit.IsHtmlFileExist(Common.CombineUrl(Paths.BaseAnimatedAusUri, Resources.GetStringValue("Var_MES_Reference"), Resources.GetBaseStringValue("HtmlContainer_FileName_MES")), Resources)
 
             ' Any state other than Ready is handed back unchanged, and the HTML container is not
             ' reset.

@@ -51,7 +51,7 @@ Friend Class AU2x899003
             Dim result As AssignedUnit.ReadyState
             result = My.Component.PreInit.IsHtmlFileExist(Common.CombineUrl(Paths.BaseAnimatedAusUri, _
                 Resources.GetStringValue("Var_MES_Reference"), _
-                Resources.GetStringValue("HtmlContainer_FileName_MES")), _
+                Resources.GetBaseStringValue("HtmlContainer_FileName_MES")), _
                 Resources)
 
             ' A non-Ok state goes straight back to the caller. In that case the container is

@@ -209,6 +209,7 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2016.Powerpoint.AssignedU
                 Tracehelp.FinTrace("Init", "FinalTasks")
                 Throw jalralorNEx
             Finally
+                If registre IsNot Nothing Then registre.Close()
                 registre = Nothing
 
             End Try

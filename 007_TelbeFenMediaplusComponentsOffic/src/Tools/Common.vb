@@ -142,10 +142,10 @@ Namespace Tools
                     sWord = ""
                     ' Builds a window of countTextRangeWord consecutive words starting at iIndex.
                     ' With a count of 3 and iIndex 2, words 2, 3 and 4 are joined, each with its
-                    ' own spacing. Indexes not below the word count are not appended, so windows
+                    ' own spacing. Indexes past the word count are not appended, so windows
                     ' near the end are shorter.
                     For nIndex = iIndex To iIndex + countTextRangeWord - 1
-                        If nIndex < textRange.Words(True).Count Then
+                        If nIndex <= textRange.Words(True).Count Then
                             sWord += textRange.Words(nIndex).Text
                         End If
                     Next

@@ -75,12 +75,12 @@ Public Class UIManager
 
     <DllImport("oleacc.dll", SetLastError:=True, CharSet:=CharSet.Auto, _
         EntryPoint:="GetStateText")> _
-    Private Shared Function GetStateText(ByVal lStateBit As UInteger, <Out()> ByVal lpszState As System.Text.StringBuilder, ByVal cchState As Long) As Long
+    Private Shared Function GetStateText(ByVal lStateBit As UInteger, <Out()> ByVal lpszState As System.Text.StringBuilder, ByVal cchState As Integer) As Integer
     End Function
 
     <DllImport("oleacc.dll", SetLastError:=True, CharSet:=CharSet.Auto, _
         EntryPoint:="GetRoleText")> _
-    Private Shared Function GetRoleText(ByVal lRole As UInteger, <Out()> ByVal lpszRole As System.Text.StringBuilder, ByVal cchRoleMax As Long) As Long
+    Private Shared Function GetRoleText(ByVal lRole As UInteger, <Out()> ByVal lpszRole As System.Text.StringBuilder, ByVal cchRoleMax As Integer) As Integer
     End Function
 
 
@@ -151,7 +151,7 @@ Public Class UIManager
                     End If
                 Else
 
-                    If parent.accName(i) = sName Then
+                    If parent.accName(iChildCount(i)) = sName Then
                         Tracehelp.FinTrace(Me.GetType.ToString, "FindAccessibleItem")
                         Return parent
                     End If

@@ -440,6 +440,9 @@ Friend Class AU1x6105
             Throw whiException
         Finally
             tableDef = Nothing
+            If recordset IsNot Nothing Then
+                recordset.Close()
+            End If
             recordset = Nothing
         End Try
 

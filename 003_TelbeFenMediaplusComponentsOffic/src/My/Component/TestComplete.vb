@@ -261,7 +261,8 @@ Friend NotInheritable Class TestComplete
 
         Try
 
-            For Each wbk In ApplicationManager.Application.Workbooks
+            For i As Integer = ApplicationManager.Application.Workbooks.Count To 1 Step -1
+                wbk = ApplicationManager.Application.Workbooks(i)
                 'Do Not Close Template File (Path not empty)                   
                 If wbk.Path = String.Empty And wbk.Saved = True Then
                     ' Runs the ribbon's Close command instead of Workbook.Close, as the 101
@@ -269,7 +270,7 @@ Friend NotInheritable Class TestComplete
                     CType(wbk, _Workbook).Activate()
                     ApplicationManager.Application.CommandBars.ExecuteMso("FileClose")
                 End If
-            Next 'wbk
+            Next 'i
 
         Catch caught As WindowsApplicationException
 

@@ -397,12 +397,12 @@ Friend Class AU4x6610
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
-            ' Position is one past the first ")" in the whole formula, so strFormula runs from
-            ' the function name through that parenthesis. For =DCOUNT(A4:F20,F4,H1:I3), with
+            ' Position is one past the first ")" after the function name, so strFormula runs
+            ' from the function name through that parenthesis. For =DCOUNT(A4:F20,F4,H1:I3), with
             ' DCOUNT as the name and a comma as the separator, Index is 1, Position is 24 and
-            ' strFormula is DCOUNT(A4:F20,F4,H1:I3). Any ")" before the call or inside its
-            ' arguments cuts this span short or makes Substring throw.
-            Dim Position As Integer = strCurrentFormula.IndexOf(")") + 1
+            ' strFormula is DCOUNT(A4:F20,F4,H1:I3). Any ")" inside its arguments cuts this
+            ' span short.
+            Dim Position As Integer = strCurrentFormula.IndexOf(")", Index) + 1
             Dim strFormula As String = strCurrentFormula.Substring(Index, Position - Index)
             ' The split keeps the closing parenthesis on the last part, giving DCOUNT(A4:F20 /
             ' F4 / H1:I3) in the example. The separator must be exactly one character, or

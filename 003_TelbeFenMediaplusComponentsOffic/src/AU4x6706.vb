@@ -587,11 +587,9 @@ Friend Class AU4x6706
                 TraceHelp.FinTrace(Me.GetType().ToString, "checkCellB81content", "Html_Response_I")
                 Return False
             End If
-            ' The content runs from the function name to the first ")" anywhere in the formula. A
-            ' ")" before the function name gives a negative length, and Substring then throws with
-            ' the checkCellB81content number. Nested brackets end the content early, and the final
-            ' equality check then fails.
-            Dim intClosingBracketPosition As Integer = strResponse.IndexOf(")") + 1
+            ' The content runs from the function name to the first ")" after it. Nested brackets
+            ' end the content early, and the final equality check then fails.
+            Dim intClosingBracketPosition As Integer = strResponse.IndexOf(")", intCountIfPosition) + 1
             Dim strCountificontent As String = strResponse.Substring(intCountIfPosition, intClosingBracketPosition - intCountIfPosition)
             ' Example: =countif(c33:c77;"liverpool") gives the content
             ' countif(c33:c77;"liverpool"). It splits into countif(c33:c77 and "liverpool").
@@ -733,7 +731,7 @@ Friend Class AU4x6706
             End If
             ' Example: =sumif(c33:c77;"liverpool";e33:e77) splits into sumif(c33:c77, "liverpool"
             ' and e33:e77). The closing ")" ends up in the third piece.
-            Dim intClosingBracketPosition As Integer = strResponse.IndexOf(")") + 1
+            Dim intClosingBracketPosition As Integer = strResponse.IndexOf(")", intSumIfPosition) + 1
             Dim strSumificontent As String = strResponse.Substring(intSumIfPosition, intClosingBracketPosition - intSumIfPosition)
             Dim objSumifValues As String() = strSumificontent.Split(Convert.ToChar(objCommon.GetListSeparator()))
             Dim strRangeSumif = objSumifValues(0).Substring(strSumifFunction.Length() + 1)

@@ -427,7 +427,7 @@ Friend Class AU4x8104
 			End If
 			
 			If sheetCell.Value.GetType.Name = "String" OrElse _
-					sheet.Range("E4").Value.GetType.Name = "Double" Then
+					sheetCell.Value.GetType.Name = "Double" Then
 				' The displayed text contains the expected value but the stored value differs. For
 				' example, 1326.4 can display as "1326" while its Value is "1326.4", which gets
 				' the Html_Response_G message.

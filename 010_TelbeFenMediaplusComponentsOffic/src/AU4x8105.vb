@@ -563,7 +563,7 @@ Friend Class AU4x8105
             ' Locked True and FormulaHidden False are Excel's defaults for a new cell, so changed
             ' protection settings count as remaining formatting, just as a fill colour or pattern
             ' does.
-            If Convert.ToInt32(cellA2.Interior.ColorIndex) <> Xl.XlColorIndex.xlColorIndexNone Or Convert.ToInt32(cellA2.Interior.Pattern) <> Xl.XlPattern.xlPatternNone Or Convert.ToInt32(cellA2.Interior.PatternColorIndex) <> Xl.XlColorIndex.xlColorIndexNone Or cellA2.Locked.Equals(False) Or cellA2.FormulaHidden.Equals(True) Then
+            If Convert.ToInt32(cellA2.Interior.ColorIndex) <> Xl.XlColorIndex.xlColorIndexNone Or Convert.ToInt32(cellA2.Interior.Pattern) <> Xl.XlPattern.xlPatternNone Or (Convert.ToInt32(cellA2.Interior.PatternColorIndex) <> Xl.XlColorIndex.xlColorIndexAutomatic And Convert.ToInt32(cellA2.Interior.PatternColorIndex) <> Xl.XlColorIndex.xlColorIndexNone) Or cellA2.Locked.Equals(False) Or cellA2.FormulaHidden.Equals(True) Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "CheckA2Format", "False")
                 Return False
             End If

@@ -501,6 +501,7 @@ Friend Class AU4x8106
                End If
 
                Dim qatUndo As String = Tools.ResourceManager.GetQatUndo(My.Component.ApplicationManager.GetUILanguage)
+               undoBtn = Nothing
                If xlRibbon IsNot Nothing Then
                    undoBtn = GetChild(xlRibbon, qatUndo, "NetUISplitButtonAnchor", ControlType.SplitButton)
                    ' Without a split button there is no history list. The plain button's help
@@ -508,8 +509,8 @@ Friend Class AU4x8106
                    ' last-action text, otherwise the check fails.
                    If undoBtn Is Nothing Then
                        undoBtn = GetChild(xlRibbon, qatUndo, "NetUIRibbonButton", ControlType.Button)
-                       If Not undoBtn.Current.HelpText.Contains(Tools.ResourceManager.GetQatCantUndo(My.Component.ApplicationManager.GetUILanguage)) And _
-                           Not undoBtn.Current.HelpText.Contains(Tools.ResourceManager.GetQatLastAction(My.Component.ApplicationManager.GetUILanguage)) Then
+                       If undoBtn IsNot Nothing AndAlso (Not undoBtn.Current.HelpText.Contains(Tools.ResourceManager.GetQatCantUndo(My.Component.ApplicationManager.GetUILanguage)) And _
+                           Not undoBtn.Current.HelpText.Contains(Tools.ResourceManager.GetQatLastAction(My.Component.ApplicationManager.GetUILanguage))) Then
                            Return New ReadyState(ReadyState.EnuReadyState.ShowMessageAndStartPreTestAgain, message)
                        End If
                    End If

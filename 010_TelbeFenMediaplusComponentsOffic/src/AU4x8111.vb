@@ -302,6 +302,7 @@ Friend Class AU4x8111
         Dim sheet As ExcelInterop.Worksheet = Nothing
         Dim cellB11 As ExcelInterop.Range = Nothing
         result = New Interfaces.AssignedUnit.Result
+        Me.commonTools = New Tools.Common
         Tools.TraceHelp.DebutTrace(Me.GetType.ToString(), "Test")
 
         Try

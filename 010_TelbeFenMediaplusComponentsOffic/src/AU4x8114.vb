@@ -543,6 +543,7 @@ Friend Class AU4x8114
             NewEx.ErrorNumber = enuExceptionNumber.AU4x8114_NumberFormatAdjacentCells_Error
             Trace.TraceError("Error : " & NewEx.ToString)
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "NumberFormatAdjacentCells")
+            Throw NewEx
         End Try
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "NumberFormatAdjacentCells", "True")
         Return True

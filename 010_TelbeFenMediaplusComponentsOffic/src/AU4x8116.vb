@@ -99,12 +99,14 @@ Class AU4x8116
             Throw
 
         Catch oExc As Exception
-            With New WindowsApplicationException("Une erreur est survenue durant la phase de pré - " & _
+            Dim objExc As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - " & _
                                                  "initialisation de la classe : " & [GetType]().ToString(), oExc)
+            With objExc
                 '--
                 .ErrorNumber = enuExceptionNumber.AU4x8116_PreInit_Error
             End With
             TraceHelp.FinTrace([GetType]().ToString(), "PreInit")
+            Throw objExc
         End Try
         TraceHelp.FinTrace([GetType]().ToString(), "PreInit")
         Return MyBase.PreInit()
@@ -149,12 +151,14 @@ Class AU4x8116
             Throw
 
         Catch oExc As Exception
-            With New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation " & _
+            Dim objExc As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation " & _
                                                 "de la classe : " + [GetType]().ToString(), oExc)
+            With objExc
                 '--
                 .ErrorNumber = enuExceptionNumber.AU4x8116_Init_Error
             End With
             TraceHelp.FinTrace([GetType]().ToString(), "Init")
+            Throw objExc
 
         Finally
             objFileCopy = Nothing

@@ -831,10 +831,11 @@ Friend Class AU4x8205
                     If namedRange.Name = "JALRALOR" Then
                         Dim rangeAddress As String = namedRange.RefersTo.ToString
                         ' The name was created over H1:I1, so moving the block to the top-left
-                        ' gives $A$1:$B$1. The two wider spans are accepted as well. Contains
-                        ' is used because RefersTo is a formula that starts with "=" and the
-                        ' sheet name before the address.
-                        If Not rangeAddress.Contains("$A$1:$B$1") And Not rangeAddress.Contains("$A$1:$H$1") And Not rangeAddress.Contains("$A$1:$I$1") Then
+                        ' gives $A$1:$B$1. The two wider spans are accepted as well. The address
+                        ' is looked for at the end, because RefersTo is a formula that starts
+                        ' with "=" and the sheet name before the address; a reference that only
+                        ' starts the same way, such as $A$1:$B$12, does not match.
+                        If Not rangeAddress.EndsWith("!$A$1:$B$1", StringComparison.Ordinal) And Not rangeAddress.EndsWith("!$A$1:$H$1", StringComparison.Ordinal) And Not rangeAddress.EndsWith("!$A$1:$I$1", StringComparison.Ordinal) Then
                             TraceHelp.FinTrace(Me.GetType.ToString, "checkRangeName", "False")
                             Return False
                         End If

@@ -618,7 +618,7 @@ Friend Class AU4x8206
         Catch ex As Exception
             Dim interfaceEx As New Common.Exceptions.WindowsApplicationException( _
             "Une erreur est survenue durant l'appel de la fonction HasCorrectFormat de la classe : " & Me.GetType.ToString, ex)
-            interfaceEx.ErrorNumber = enuExceptionNumber.AU4x8206_checkRangeName_Error
+            interfaceEx.ErrorNumber = enuExceptionNumber.AU4x8206_Test_Error
             Trace.TraceError("Error : " & interfaceEx.ToString)
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "HasCorrectFormat")
             Throw interfaceEx

@@ -321,12 +321,13 @@ Friend Class AU4x8307
 
             'Vérifie que la plage Nom réfère la bonne plage dans le bon classeur
             Dim strRangeNameRef As String = "='" & oAppWs.Name & "'" & "!$C$4:$C$18"
-            ' The name's reference must equal this text character for character, including the
-            ' quotes and the $ signs. With a first sheet called Ventes the expected value is
-            ' ='Ventes'!$C$4:$C$18. A relative reference or a range on another sheet gets
+            ' The name's reference must equal this text character for character, the $ signs
+            ' included, with or without the quotes Excel leaves out for a plain sheet name. With a
+            ' first sheet called Ventes the expected value is ='Ventes'!$C$4:$C$18 or
+            ' =Ventes!$C$4:$C$18. A relative reference or a range on another sheet gets
             ' Html_Response_B. The lookup by rangeName only runs after HasCorrectRangeName has
             ' found a name matching it regardless of case.
-            If oAppWb.Names.Item(rangeName).RefersTo.ToString <> strRangeNameRef Then
+            If oAppWb.Names.Item(rangeName).RefersTo.ToString <> strRangeNameRef AndAlso oAppWb.Names.Item(rangeName).RefersTo.ToString <> "=" & oAppWs.Name & "!$C$4:$C$18" Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")

@@ -425,10 +425,10 @@ Friend Class AU4x8503
                 Next
             End With
 
-            ' This is the first ")" in the formula. averageFormula therefore runs from the
-            ' function name up to and including that parenthesis. For example,
+            ' This is the first ")" after the function name. averageFormula therefore runs from
+            ' the function name up to and including that parenthesis. For example,
             ' "=AVERAGE(D8:F8,D20:F20)" gives "AVERAGE(D8:F8,D20:F20)".
-            Dim startArguments As Integer = ressourceExpression.IndexOf(")") + 1
+            Dim startArguments As Integer = ressourceExpression.IndexOf(")", startAverage) + 1
             Dim averageFormula As String = ressourceExpression.Substring(startAverage, startArguments - startAverage)
             Dim argumentsFunction() As String = commonTools.getArgsFunction(averageFormula, "")
 
@@ -572,6 +572,7 @@ Friend Class AU4x8503
         Catch ex As Exception
             Dim wae As New WindowsApplicationException( _
                 "Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
+            wae.ErrorNumber = enuExceptionNumber.AU4x8503_Test_Error
             Trace.TraceError("Error : " & wae.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "Test")
             Throw wae
@@ -648,6 +649,7 @@ Friend Class AU4x8503
 
             Dim wae As New WindowsApplicationException( _
                 "Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
+            wae.ErrorNumber = enuExceptionNumber.AU4x8503_TestComplete_Error
             Trace.TraceError("Error : " & wae.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw wae

@@ -544,6 +544,7 @@ Friend Class AU4x8601
             'il livello di outline di una row con livello 2 è "2"
             Dim rowCount As Integer = 2
             Do While rowCount <= 24
+                gotLevel2 = False
                 outlineLevel = CType(sheet.Rows(rowCount), Microsoft.Office.Interop.Excel.Range).OutlineLevel.ToString
 
                 'imposto il controllo che verifica che le ROWS subtotal a livello 1 non possano mai avere

@@ -526,6 +526,7 @@ Friend Class AU4x8612
         Catch ex As Exception
             ' On construit une exception de type Jalralor.Common.ExceptionsWindowsApplicationException qui sera traitée par le Manager des erreurs
             Dim x As New WindowsApplicationException("Une erreur est survenue durant l'appel de la fonction IsCorrectColumnField de la classe : " & Me.GetType.ToString, ex)
+            x.ErrorNumber = enuExceptionNumber.AU4x8612_IsCorrectColumnField_Error
             Trace.TraceError("Error : " & x.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "IsCorrectColumnField")
             Throw x

@@ -361,12 +361,10 @@ Friend Class AU4x8617
             End If
 
             'REGLE CHAINE COMMENCANT PAR VLOOKUP
-            Dim iIndexOfBacketClose As Integer = sValue.IndexOf(")") + 1
-            ' The call runs from the lookup name up to the first ")" in the whole formula. For
+            Dim iIndexOfBacketClose As Integer = sValue.IndexOf(")", iIndexOf) + 1
+            ' The call runs from the lookup name up to the first ")" after it. For
             ' "=VLOOKUP(H33,A32:E77,4,FALSE)" the name starts at 1 and ")" is at 28, so the
-            ' length is 29 - 1 = 28 and the call is "VLOOKUP(H33,A32:E77,4,FALSE)". If a ")"
-            ' comes before the lookup, the length is negative, Substring throws, and the error
-            ' is reported as Test_Error.
+            ' length is 29 - 1 = 28 and the call is "VLOOKUP(H33,A32:E77,4,FALSE)".
             Dim sVLookupFunctionInfos As String = sValue.Substring(iIndexOf, iIndexOfBacketClose - iIndexOf)
             'ALIMENTATION DU ARRAY DES ARGUMENTS DE LA FONCTION VLOOKUP
             Dim arrFunctionArguments As String() = commonApiManager.getArgsFunction(sVLookupFunctionInfos, "")

@@ -429,9 +429,9 @@ Friend Class AU4x8610
             End If
 
             'Recuperation de la formule de la fonction
-            Dim indexOfParenthesis As Integer = FormulaRange.IndexOf(")") + 1
-            ' The call text runs from the function name up to the first ")" anywhere in the
-            ' formula, so a nested call ends it early. With no ")" at all, IndexOf gives -1,
+            Dim indexOfParenthesis As Integer = FormulaRange.IndexOf(")", indexfn) + 1
+            ' The call text runs from the function name up to the first ")" after it, so a
+            ' nested call ends it early. With no ")" after it, IndexOf gives -1,
             ' the length goes negative and Substring throws. That is caught below and reported
             ' as AU4x8610_Test_Error. The first argument then drops FnName.Length + 1
             ' characters, which are the name and its "(". For a four-letter name,

@@ -649,8 +649,8 @@ Friend Class AU4x8706
             End If
 
             'Recupere la fonction COUNTIF et ses les arguments
-            Dim posLastParenthesis As Integer = myFormula.IndexOf(")") + 1
-            ' The call is cut at the first closing bracket in the whole formula, so only the
+            Dim posLastParenthesis As Integer = myFormula.IndexOf(")", i) + 1
+            ' The call is cut at the first closing bracket after the function name, so only the
             ' COUNTIF call itself is kept. For =countif(c33:c77,"liverpool") the index i is 1 and
             ' the cut ends at 29, so countifF is the 28 characters after the equals sign.
             Dim countifF As String = myFormula.Substring(i, posLastParenthesis - i)
@@ -806,7 +806,7 @@ Friend Class AU4x8706
             End If
 
             'Recupere la fonction SUMIF
-            Dim posLastParenthesis As Integer = myFormula.IndexOf(")") + 1
+            Dim posLastParenthesis As Integer = myFormula.IndexOf(")", i) + 1
             ' The call is cut at the first closing bracket, as for B81. For
             ' =sumif(c33:c77,"liverpool",e33:e77) the cut keeps everything after the equals sign.
             ' The pieces are then "sumif(c33:c77", the quoted criterion and "e33:e77)".

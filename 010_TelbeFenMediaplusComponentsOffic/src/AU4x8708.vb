@@ -420,6 +420,7 @@ Friend Class AU4x8708
                 If lo_Common.IsErrorValue(cel) OrElse lo_Common.IsXLCVErr(cel) Then
                     result.Score = ResultScore.Fail
                     result.Message = Resources.GetStringValue("Html_Response_A")
+                    TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
                     ' Every graded outcome, pass or fail, returns Play. The verdict travels in
                     ' result, and only an unexpected error leaves through an exception.
                     Return New ReadyState(EnuReadyState.Ok)

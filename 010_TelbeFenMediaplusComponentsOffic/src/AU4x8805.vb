@@ -282,6 +282,9 @@ Friend Class AU4x8805
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             ElseIf workBook.Sheets.Count <> 1 Then
                 If Not DirectCast(workBook.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet).Name.ToLower() = Me.workbookManager.SheetsNames(0).ToLower() Then
+                    If isOpen = True Then
+                        workBook.Close()
+                    End If
                     result.Score = 0
                     result.Message = Me.Resources.GetStringValue("Html_Response_D")
                     TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")

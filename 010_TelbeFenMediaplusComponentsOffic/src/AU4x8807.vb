@@ -554,20 +554,19 @@ Friend Class AU4x8807
             ' 2.3. Every cell is checked even after a mismatch, and any single mismatch gives
             ' Html_Response_H.
             For i As Integer = 0 To 9
-                ' Value.Equals compares the boxed cell value with the Double exactly. A blank
-                ' cell gives Nothing, so the call throws and surfaces as
-                ' AU4x8807_IsCorrectImport_Error, not as Html_Response_H.
-                If Not CType(sheet.Cells(i + 3, 4), Microsoft.Office.Interop.Excel.Range).Value.Equals(breakfastDBFirstValue(i)) Then
+                ' Equals compares the Double with the boxed cell value exactly. A blank cell
+                ' gives Nothing, which matches no Double, so it gets Html_Response_H.
+                If Not breakfastDBFirstValue(i).Equals(CType(sheet.Cells(i + 3, 4), Microsoft.Office.Interop.Excel.Range).Value) Then
                     b = False
                 End If
             Next
             For i As Integer = 0 To 9
-                If Not CType(sheet.Cells(i + 3, 6), Microsoft.Office.Interop.Excel.Range).Value.Equals(overheadsDBFirstValue(i)) Then
+                If Not overheadsDBFirstValue(i).Equals(CType(sheet.Cells(i + 3, 6), Microsoft.Office.Interop.Excel.Range).Value) Then
                     b = False
                 End If
             Next
             For i As Integer = 0 To 9
-                If Not CType(sheet.Cells(i + 3, 7), Microsoft.Office.Interop.Excel.Range).Value.Equals(insuranceDBFirstValue(i)) Then
+                If Not insuranceDBFirstValue(i).Equals(CType(sheet.Cells(i + 3, 7), Microsoft.Office.Interop.Excel.Range).Value) Then
                     b = False
                 End If
             Next

@@ -208,6 +208,7 @@ Namespace My.Component
                             ' ExecuteMso runs the ribbon commands as if they were clicked in
                             ' Excel, instead of the Workbook object-model calls that
                             ' CloseWorkingFile uses.
+                            CType(workbook, Microsoft.Office.Interop.Excel._Workbook).Activate()
                             ApplicationManager.Application.CommandBars.ExecuteMso("FileSave")
                             ApplicationManager.Application.CommandBars.ExecuteMso("FileClose")
                         End If
@@ -236,14 +237,15 @@ Namespace My.Component
             Dim workbook As Microsoft.Office.Interop.Excel.Workbook = Nothing
             Tools.TraceHelp.DebutTrace(ClassName, Functionname)
             Try
-                For Each workbook In ApplicationManager.Application.Workbooks
+                For i As Integer = ApplicationManager.Application.Workbooks.Count To 1 Step -1
+                    workbook = ApplicationManager.Application.Workbooks(i)
                     ' Path is empty only for a workbook never saved to disk, and Saved is True
                     ' only when it has no pending changes. So just untouched new workbooks are
                     ' closed, and edited new ones stay open.
                     If workbook.Path = String.Empty And workbook.Saved = True Then
                         workbook.Close(False)
                     End If
-                Next
+                Next i
             Catch WappEx As WindowsApplicationException
                 Tools.TraceHelp.FinTrace(ClassName, Functionname)
                 Throw
@@ -268,13 +270,15 @@ Namespace My.Component
             Dim workbook As Microsoft.Office.Interop.Excel.Workbook = Nothing
             Tools.TraceHelp.DebutTrace(ClassName, Functionname)
             Try
-                For Each workbook In ApplicationManager.Application.Workbooks
+                For i As Integer = ApplicationManager.Application.Workbooks.Count To 1 Step -1
+                    workbook = ApplicationManager.Application.Workbooks(i)
                     If workbook.Path = String.Empty And workbook.Saved = True Then
                         ' Uses the same filter as CloseNewFiles, but closes through the ribbon's
                         ' FileClose command rather than Workbook.Close.
+                        CType(workbook, Microsoft.Office.Interop.Excel._Workbook).Activate()
                         ApplicationManager.Application.CommandBars.ExecuteMso("FileClose")
                     End If
-                Next
+                Next i
             Catch WappEx As WindowsApplicationException
                 Tools.TraceHelp.FinTrace(ClassName, Functionname)
                 Throw

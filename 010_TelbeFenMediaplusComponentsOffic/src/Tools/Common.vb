@@ -249,7 +249,8 @@ Namespace Tools
                 If formula.Contains("(") And formula.Contains(")") Then
                     beginParentheses = formula.IndexOf("(")
                     endParentheses = formula.IndexOf(")")
-                    If formula.LastIndexOf("(") = beginParentheses And formula.LastIndexOf(")") = endParentheses Then
+                    ' A pair touched by *, / or ^ (or % after it) is kept: removing it would change the value.
+                    If (formula.LastIndexOf("(") = beginParentheses And formula.LastIndexOf(")") = endParentheses) AndAlso (beginParentheses = 0 OrElse "*/^".IndexOf(formula.Chars(beginParentheses - 1)) < 0) AndAlso (endParentheses + 1 >= formula.Length OrElse "*/^%".IndexOf(formula.Chars(endParentheses + 1)) < 0) Then
                         'stock la formule avant le premier parenthese
                         textFormula = formula.Substring(0, beginParentheses)
                         ' This is the text strictly between the parentheses. For "=A-(B-C)", start

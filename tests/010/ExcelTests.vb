@@ -33,6 +33,50 @@ Public Class ExcelTests
         End Using
     End Sub
 
+    ''' <summary>AU4x8111's workbook: two sheets; in B5:B10 of the first, the six amounts the learner adds up in B11.</summary>
+    Private Shared Sub WriteSumPracticeFile(run As ExcelRun)
+        Dim excel As New Xl.ApplicationClass16()
+        Try
+            Dim book As Xl.Workbook = excel.Workbooks.Add()
+            Dim sales As Xl.Worksheet = CType(book.Sheets(1), Xl.Worksheet)
+            sales.Name = "Sales"
+            For r As Integer = 5 To 10
+                sales.Range("B" & r).Value = 100.0 * r
+            Next
+            CType(book.Sheets.Add(After:=book.Sheets(1)), Xl.Worksheet).Name = "Costs"
+            book.SaveAs(Path.Combine(run.SourceFolder, "Sum.xlsx"))
+        Finally
+            excel.Quit()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub SumUnit_GradesTheSumAgainOnceTheLearnerHasClosedAnotherWorkbook()
+        Using run As New ExcelRun()
+            WriteSumPracticeFile(run)
+            run.SetUnitStrings("AU4x8111", "File_SourceName_1", "Sum.xlsx", "File_DestinationName_1", "Sum.xlsx",
+                               "General_Message_AO", "Close the other workbooks", "Html_Response_E", "Add B5:B10 up with SUM")
+            run.StartUnits("4x8111")
+            Dim excel As Xl._Application = ExcelRun.Excel
+            Dim exercise As Xl.Workbook = excel.ActiveWorkbook
+            Dim other As Xl.Workbook = excel.Workbooks.Add()
+            exercise.Activate()
+            CType(exercise.Sheets(1), Xl.Worksheet).Range("B11").Formula = "=SUM(B5:B10)"
+            run.Manager.TestCurrentAU()
+            Assert.Equal(100, run.LastResult.Score)
+            Assert.Contains("Message [Warning] Close the other workbooks", run.Output.ToString())
+
+            ' The exercise is not over: the learner closes the other workbook, opens the saved exercise again and tests.
+            other.Close()
+            excel.Workbooks.Open(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.Personal), ExcelRun.ExerciseFolder, "Sum.xlsx"))
+            run.LastResult = Nothing
+            run.Manager.TestCurrentAU()
+            Assert.DoesNotContain("Exception:", run.Output.ToString())
+            Assert.Equal(100, run.LastResult.Score)
+            Assert.Equal(0, excel.Workbooks.Count)
+        End Using
+    End Sub
+
     ''' <summary>AU4x8404's workbook: four rows of quarterly figures (G4:K7) and their clustered column chart.</summary>
     Private Shared Sub WriteChartPracticeFile(run As ExcelRun)
         Dim excel As New Xl.ApplicationClass16()

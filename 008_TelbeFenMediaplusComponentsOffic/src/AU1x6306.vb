@@ -435,7 +435,7 @@ Friend Class AU1x6306
                 Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
-            If subFrm.LinkChildFields <> My.Component.Resources.AuResources.GetStringValue("Var_FieldCode") Or subFrm.LinkChildFields <> My.Component.Resources.AuResources.GetStringValue("Var_FieldCode") Then
+            If subFrm.LinkChildFields <> My.Component.Resources.AuResources.GetStringValue("Var_FieldCode") Or subFrm.LinkMasterFields <> My.Component.Resources.AuResources.GetStringValue("Var_FieldCode") Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_B")
                 Return New ReadyState(ReadyState.EnuReadyState.Ok)

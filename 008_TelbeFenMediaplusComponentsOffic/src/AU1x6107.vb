@@ -418,6 +418,7 @@ Friend Class AU1x6107
             TraceHelp.FinTrace(Me.GetType.ToString, "Test")
             Throw ex
         Finally
+            If rs IsNot Nothing Then rs.Close()
             rs = Nothing
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")

@@ -483,6 +483,7 @@ Friend Class AU1x6108
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "ModifDataSheet")
             Throw wae
         Finally
+            If objRecordset IsNot Nothing Then objRecordset.Close()
             objRecordset = Nothing
             dateCommande = Nothing
         End Try

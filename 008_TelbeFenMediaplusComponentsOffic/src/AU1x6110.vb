@@ -352,6 +352,7 @@ Friend Class AU1x6110
             Throw WinExp
         Finally
             tbd = Nothing
+            If rs IsNot Nothing Then rs.Close()
             rs = Nothing
         End Try
 

@@ -599,7 +599,7 @@ Friend Class AU1x6111
             TraceHelp.FinTrace(Me.GetType.ToString(), "DateEmpty")
             Throw wexGeneric
         Finally
-            ' Only the local reference is dropped here. The recordset is not closed.
+            If recordSet IsNot Nothing Then recordSet.Close()
             recordSet = Nothing
         End Try
     End Function

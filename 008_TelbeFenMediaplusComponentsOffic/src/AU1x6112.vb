@@ -529,7 +529,7 @@ Friend Class AU1x6112
             TraceHelp.FinTrace(Me.GetType.ToString, "FindTown")
             Throw wae
         Finally
-            ' Only the reference is dropped here. The recordset is left to COM release.
+            If rst IsNot Nothing Then rst.Close()
             rst = Nothing
         End Try
     End Function

@@ -553,6 +553,7 @@ Friend Class AU1x6113
             TraceHelp.FinTrace(Me.GetType.ToString, "FindTownTitle")
             Throw e
         Finally
+            If rsOpen IsNot Nothing Then rsOpen.Close()
             rsOpen = Nothing
         End Try
 

@@ -253,10 +253,16 @@ Friend Class AU1x6210
             ' Counts rows in the contacts table of the database opened in Init, as it stands after
             ' the learner's work.
             Dim Table As Microsoft.Office.Interop.Access.Dao.Recordset = My.Component.ApplicationManager.Application.CurrentDb.OpenRecordset(My.Component.Resources.AuResources.GetStringValue("var_tableContacts_Name"))
+            Dim nbRecord As Integer
+            Try
+                nbRecord = Table.RecordCount
+            Finally
+                Table.Close()
+            End Try
             ' Full marks need exactly 63 records. Any other count, higher or lower, sets only the
             ' Html_Response_A message and leaves Score unset. The step still returns Ok, so Ok
             ' means the test ran, not that the learner passed.
-            If Table.RecordCount <> 63 Then
+            If nbRecord <> 63 Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
                 Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)

@@ -404,7 +404,7 @@ Friend Class AU1x6307
 	End Function 'PreTest
 	'*******************************************************************************************************************
 	Public Overrides Function Test(ByRef result As Client.Plugin.Interfaces.AssignedUnit.Result) As Client.Plugin.Base.AssignedUnit.ReadyState
-		' Only references are kept. The Finally block drops them on every exit.
+		' The Finally block closes them on every exit.
 		Dim rec As Dao.Recordset = Nothing
 		Dim recLigneCommande As Dao.Recordset = Nothing
 		result = New Client.Plugin.Interfaces.AssignedUnit.Result
@@ -477,6 +477,8 @@ Friend Class AU1x6307
 			TraceHelp.FinTrace(Me.GetType.ToString, "Test")
 			Throw jalralorEx
 		Finally
+			If rec IsNot Nothing Then rec.Close()
+			If recLigneCommande IsNot Nothing Then recLigneCommande.Close()
 			rec = Nothing
 			recLigneCommande = Nothing
 		End Try

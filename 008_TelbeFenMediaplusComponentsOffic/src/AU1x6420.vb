@@ -317,7 +317,6 @@ Friend Class AU1x6420
 	Public Overrides Function Test(ByRef result As Interfaces.AssignedUnit.Result) As Base.AssignedUnit.ReadyState
 		Dim appReport As Microsoft.Office.Interop.Access.Report = Nothing
 		Dim sectReport As Microsoft.Office.Interop.Access.Section = Nothing
-		Dim ctrlLabel As Microsoft.Office.Interop.Access.Label = Nothing
 		Dim i As Integer = 0
 		Dim label1 As Boolean = False
 		Dim label2 As Boolean = False
@@ -331,11 +330,6 @@ Friend Class AU1x6420
 		Try
 			appReport = My.Component.ApplicationManager.Application.Reports.Item(CType(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Var_Report"))
 			sectReport = appReport.Section(Microsoft.Office.Interop.Access.AcSection.acGroupLevel1Header)
-			' The section object is also used below to go through all of its controls.
-			sectReport.InSelection = True
-
-			ctrlLabel = CType(sectReport.Controls.Item(CType(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Var_Label1Name")), Microsoft.Office.Interop.Access.Label)
-			ctrlLabel.InSelection = True
 			Dim y As Integer
 			' Every selected control is counted, labels or not. The four flags only record which
 			' expected labels were among them.
@@ -400,7 +394,6 @@ Friend Class AU1x6420
 		Finally
 			appReport = Nothing
 			sectReport = Nothing
-			ctrlLabel = Nothing
 		End Try
 		Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Ok")
 		Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)

@@ -188,7 +188,7 @@ Class AU1x6507
             End If
             If userParameters.regCustomRightMargin_Value <> -1 Then
                 If userParameters.regCustomRightMargin_Value = 360045 Then
-                    setCustomMarginValue("CustomLeftMargin", 720090)
+                    setCustomMarginValue("CustomRightMargin", 720090)
                 End If
             End If
 

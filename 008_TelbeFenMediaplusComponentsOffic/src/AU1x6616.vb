@@ -509,7 +509,7 @@ Friend Class AU1x6616
 
             ' Without " into " followed by the expected table name, the query does not create
             ' that table, so the answer is Html_Response_B.
-            If Not mySQLSelect.Contains(" into " & My.Component.Resources.AuResources.GetStringValue("var_tableCreate_Name").ToLower()) Then
+            If Not (mySQLSelect.EndsWith(" into " & My.Component.Resources.AuResources.GetStringValue("var_tableCreate_Name").ToLower()) OrElse mySQLSelect.Contains(" into " & My.Component.Resources.AuResources.GetStringValue("var_tableCreate_Name").ToLower() & " ")) Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
                 Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)

@@ -547,7 +547,7 @@ Namespace My.Component
                     info.Title = Resources.AuResources.GetStringValue("MessageBox_Title_Warning")
                     info.Buttons = MessageBoxButtons.OK
                     info.Icon = MessageBoxIcon.Exclamation
-                    TraceHelp.FinTrace(CLASS_NAME, METHOD_NAME, "ShowDialogAndStartAgain") 'PreTest_isTableViewOk_Warning
+                    TraceHelp.FinTrace(CLASS_NAME, METHOD_NAME, "ShowDialogAndWaitForManualAction") 'PreTest_isTableViewOk_Warning
                     Return New g.AssignedUnit.ReadyState( _
                         g.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction, info)
                 End If

@@ -232,8 +232,12 @@ Namespace Tools
                             intermediateKey = parentKey.OpenSubKey(userSubKeys(counter))
 
                             If intermediateKey IsNot Nothing Then
+                                If returnKey IsNot Nothing Then
+                                    returnKey.Close()
+                                End If
                                 'Open the target key
                                 returnKey = intermediateKey.OpenSubKey(targetKeyName, True)
+                                intermediateKey.Close()
                             End If
 
                         End If
@@ -250,6 +254,10 @@ Namespace Tools
                 Trace.TraceError("Error : " & ex.Message)
                 TraceHelp.FinTrace(Me.GetType.ToString(), "GetSubKey")
                 Return returnKey
+            Finally
+                If parentKey IsNot Nothing Then
+                    parentKey.Close()
+                End If
             End Try
 
         End Function
@@ -357,17 +365,23 @@ Namespace Tools
 
             'The integer used to recalculate the keys order
             Dim sequence As Integer = 0
+            Dim sequences As New Dictionary(Of String, Integer)
             TraceHelp.DebutTrace(Me.GetType.ToString(), "RestoreKey")
             Dim counter As Integer
             Try
                 'Browse the value to re add to the key
                 For counter = 0 To oldValues.Count - 1
-                    ' Numbering restarts at 1 and follows list order. Sorted survivors "Item 1"
-                    ' and "Item 3" are written back as "Item 1" and "Item 2".
-                    sequence += 1
+                    ' Numbering restarts at 1 for each name prefix and follows list order. Sorted
+                    ' survivors "Item 1" and "Item 3" are written back as "Item 1" and "Item 2".
                     ' SetValue is called without a kind, so the kind comes from the value's .NET
                     ' type. The Type held in RegistryValue is not passed.
                     reValue = oldValues(counter)
+                    If sequences.ContainsKey(reValue.Name) Then
+                        sequence = sequences(reValue.Name) + 1
+                    Else
+                        sequence = 1
+                    End If
+                    sequences(reValue.Name) = sequence
 
                     'New integer added to name the item
                     targetKey.SetValue(reValue.Name & sequence, reValue.Value)

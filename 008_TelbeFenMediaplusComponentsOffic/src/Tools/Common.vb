@@ -192,10 +192,6 @@ Namespace Tools
         ''' Integer}, and a size of 0 may mean the read failed.
         ''' </summary>
         Function getFields103(ByVal tableName As String, ByVal parameter As paramField, Optional ByVal testInitComplete As Boolean = False) As List(Of Object())
-            Dim tdfSource As Microsoft.Office.Interop.Access.Dao.TableDef
-            ' This lookup has no retry, so a missing table raises here, before the retried
-            ' getTable below.
-            tdfSource = My.Component.ApplicationManager.Application.CurrentDb.TableDefs(tableName)
             Dim listeChamps As New List(Of Object())
             ' liste des champs 
             Dim field As Microsoft.Office.Interop.Access.Dao.Field
@@ -272,7 +268,7 @@ Namespace Tools
                                         Dim browserFileName As String = System.IO.Path.GetFileNameWithoutExtension(browser.FullName).ToLower
                                         ' ShellWindows also lists browser windows, so only windows
                                         ' hosted by explorer.exe are considered.
-                                        If browserFileName = "explorer" Then
+                                        If browserFileName = "explorer" AndAlso Not String.IsNullOrEmpty(browser.LocationURL) Then
                                             Dim browserUri As New Uri(browser.LocationURL)
                                             Dim uriDirectoryToDelete As New Uri(recordFolder.FullName)
                                             If browserUri.AbsoluteUri.ToLower = uriDirectoryToDelete.AbsoluteUri.ToLower Then

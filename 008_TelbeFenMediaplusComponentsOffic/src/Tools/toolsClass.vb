@@ -47,8 +47,7 @@ Namespace Tools
         End Enum
         ''' <summary>
         ''' Returns the query's field names. When DAO exposes no fields, the names are read from the
-        ''' SELECT text instead. Those come back lower case, and items without an alias keep the
-        ''' space that followed the comma.
+        ''' SELECT text instead. Those come back lower case and trimmed.
         ''' </summary>
         Public Function getFields(Query As Microsoft.Office.Interop.Access.Dao.QueryDef) As List(Of String)
             Dim ListSQLFields As New List(Of String)
@@ -75,7 +74,7 @@ Namespace Tools
                         ListSQLFields.Add(SQLField.Substring(SQLField.IndexOf(" as ") + 4))
                     Else
                         'sinon on ajoute simplement le champ a la liste
-                        ListSQLFields.Add(SQLField)
+                        ListSQLFields.Add(SQLField.Trim)
                     End If
                 Next
                 Return ListSQLFields
@@ -143,7 +142,7 @@ Namespace Tools
             For Each SQLTable In SQLSelectTab
                 ' Pieces with a dot are skipped, which removes the ON conditions.
                 If Not SQLTable.Contains(".") And (Not SQLTable = "") AndAlso
-                    Not ListSQLTables.Contains(SQLTable) Then
+                    Not ListSQLTables.Contains(SQLTable.Trim) Then
                     ListSQLTables.Add(SQLTable.Trim)
                 End If
             Next
@@ -154,7 +153,7 @@ Namespace Tools
 
         ''' <summary>
         ''' Returns one {field, "asc"|"desc"} pair per ORDER BY item, with fields lower case and
-        ''' untrimmed. Without ORDER BY, splitting the empty string still yields one pair, {"",
+        ''' trimmed. Without ORDER BY, splitting the empty string still yields one pair, {"",
         ''' "asc"}.
         ''' </summary>
         Public Function getSorts(Query As Microsoft.Office.Interop.Access.Dao.QueryDef) As List(Of String())
@@ -166,7 +165,7 @@ Namespace Tools
             Dim ListSortFields As List(Of String)
 
             SQLSorts = getSQLClauseString(formatSQLString(Query.SQL), eSQLClauseName.Order_By)
-            ' Example: "ORDER BY name, total DESC" gives {"name","asc"} and {" total","desc"}.
+            ' Example: "ORDER BY name, total DESC" gives {"name","asc"} and {"total","desc"}.
             SortFields = SQLSorts.ToLower.Replace("order by ", "").Trim
 
 
@@ -176,9 +175,9 @@ Namespace Tools
             For Each SQLSort In ListSortFields
                 ' Any " desc" in the item marks it descending and is removed from the name.
                 If SQLSort.Contains(" desc") Then
-                    ListSQLSorts.Add({SQLSort.Replace(" desc", ""), "desc"})
+                    ListSQLSorts.Add({SQLSort.Replace(" desc", "").Trim, "desc"})
                 Else
-                    ListSQLSorts.Add({SQLSort, "asc"})
+                    ListSQLSorts.Add({System.Text.RegularExpressions.Regex.Replace(SQLSort.Trim, " asc$", ""), "asc"})
                 End If
             Next
             TraceHelp.FinTrace(Me.GetType.ToString, "getSorts")
@@ -324,6 +323,8 @@ Namespace Tools
             'si chaine de caractere du critere contient un operateur
             eSQLCriteriaList = System.Enum.GetNames(GetType(eSQLCriteria))
             For Each operateur In eSQLCriteriaList
+                tmpCriteria = SQLCriteriaString
+                CurrentIndex = 0
                 Do While tmpCriteria.ToLower.IndexOf(" " & operateur.ToLower.Replace("e_", "") & " ") <> -1
                     tmpCriteria = tmpCriteria.Substring(tmpCriteria.ToLower.IndexOf(" " & operateur.ToLower.Replace("e_", "") & " "))
                     FirstIndexInSQLCriteria = SQLCriteriaString.ToLower.IndexOf(tmpCriteria.ToLower) - 1
@@ -332,7 +333,7 @@ Namespace Tools
                     ' split, connector name}.
                     ListIndexArray.Add({SQLCriteriaString.ToLower.IndexOf(tmpCriteria.ToLower) - 1,
                         SQLCriteriaString.Substring(CurrentIndex, FirstIndexInSQLCriteria - CurrentIndex + 1), operateur.Replace("e_", "")})
-                    CurrentIndex = FirstIndexInSQLCriteria
+                    CurrentIndex = FirstIndexInSQLCriteria + operateur.Replace("e_", "").Length + 3
                     tmpCriteria = tmpCriteria.Substring(tmpCriteria.ToLower.IndexOf(" " & operateur.ToLower.Replace("e_", "") & " ") + operateur.Replace("e_", "").Length + 2)
 
                 Loop
@@ -346,6 +347,15 @@ Namespace Tools
 
             'classement des criteres par ordre d'index
             ListIndexArray.Sort(New sortByIndex())
+            ' Each criterion runs from just past the previous connector up to its own index.
+            For index As Integer = 0 To ListIndexArray.Count - 1
+                CurrentIndex = 0
+                If index > 0 Then
+                    CurrentIndex = CInt(ListIndexArray.Item(index - 1)(0)) + ListIndexArray.Item(index - 1)(2).ToString.Length + 3
+                End If
+                FirstIndexInSQLCriteria = Math.Min(CInt(ListIndexArray.Item(index)(0)), SQLCriteriaString.Length - 1)
+                ListIndexArray.Item(index)(1) = SQLCriteriaString.Substring(CurrentIndex, FirstIndexInSQLCriteria - CurrentIndex + 1)
+            Next
 
             ' AND pieces were found before OR pieces, so the position sort restores text order
             ' before pairing.

@@ -546,10 +546,10 @@ Friend Class AU1x8307
                 ' non-ready states return with the files left as they are. If closing fails,
                 ' its state is returned instead of the 0.
                 If readyStateReturned.ReadyState = 0 Then
-                    readyStateReturned = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-                    If readyStateReturned.ReadyState <> 1 Then
+                    Dim closeResult As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
+                    If closeResult.ReadyState <> 1 Then
                         TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
-                        Return readyStateReturned
+                        Return closeResult
                     End If
                 End If
                 TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")

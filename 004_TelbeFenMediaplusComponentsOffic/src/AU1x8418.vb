@@ -520,10 +520,10 @@ Friend Class AU1x8418
                 ' Only NotOK triggers an attempt to close the files left in the working folder.
                 ' Any other non-OK state is returned directly.
                 If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
-                    state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
-                    If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                    Dim closeResult As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
+                    If closeResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
-                        Return state
+                        Return closeResult
                     End If
 
 

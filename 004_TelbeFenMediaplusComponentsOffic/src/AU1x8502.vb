@@ -565,19 +565,19 @@ Friend Class AU1x8502
                 Case ReadyState.EnuReadyState.None
                     ' On a minor problem, only the files in the working folder are closed.
                     ' Database and user parameters are not restored on this path.
-                    retour = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-                    If retour.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                    Dim closeResult As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
+                    If closeResult.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         ' Sortie de la fonction appelante
                         TraceHelp.FinTrace(Me.GetType.ToString(), NameOf(TestComplete))
 
-                        Return retour
+                        Return closeResult
                     End If
 
                     ' Sortie de la fonction appelante
                     TraceHelp.FinTrace(Me.GetType.ToString(), NameOf(TestComplete))
 
-                    ' The state returned here is the result of the close, not the original
-                    ' PbMineur.
+                    ' The state returned here is the original PbMineur, not the result of the
+                    ' close.
                     Return retour
 
                 ' Any other state is returned as is, with nothing closed or restored.

@@ -521,10 +521,10 @@ Friend Class AU1x8606
                 ' working folder are closed. The restore steps below are skipped and that
                 ' state is returned to the caller.
                 If (myreadystate.readyState = ReadyState.enuReadyState.None) Then
-                    myreadystate = My.Component.TestComplete.CloseAllFilesInJalralorFolders(paths.WorkingFolder)
-                    If (myreadystate.readyState <> ReadyState.enuReadyState.Ok) Then
+                    Dim closeResult = My.Component.TestComplete.CloseAllFilesInJalralorFolders(paths.WorkingFolder)
+                    If (closeResult.readyState <> ReadyState.enuReadyState.Ok) Then
                         tools.traceHelp.finTrace(MyBase.GetType.ToString, "TestComplete")
-                        Return myreadystate
+                        Return closeResult
                     End If
                 End If
                 tools.traceHelp.finTrace(MyBase.GetType.ToString, "TestComplete")

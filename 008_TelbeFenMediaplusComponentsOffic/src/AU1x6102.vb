@@ -297,15 +297,15 @@ Friend Class AU1x6102
         Try
             oReadyState = My.Component.TestComplete.CommonTasks()
             ' On KO the state is returned at once and no files are closed. On any other non-Ok
-            ' state the working folder is closed first. If that close succeeds, the state
-            ' returned is Ok from the close, and the restore steps and MyBase.TestComplete are
+            ' state the working folder is closed first. If that close succeeds, the state from
+            ' CommonTasks is returned, and the restore steps and MyBase.TestComplete are
             ' skipped.
             If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
-                    oReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
-                    If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                    Dim closeResult As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
+                    If closeResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-                        Return oReadyState
+                        Return closeResult
                     End If
                 End If
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -449,10 +449,10 @@ Friend Class AU1x6107
                 ' non-Ok state returns at once without that cleanup.
                 If ret.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     ' try to close the files even if the process did not run correctly
-                    ret = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-                    If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                    Dim closeResult As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
+                    If closeResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-                        Return ret
+                        Return closeResult
                     End If
                 End If
 

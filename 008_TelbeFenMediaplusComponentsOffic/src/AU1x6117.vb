@@ -424,13 +424,13 @@ Friend Class AU1x6117
                     '''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
                     'Fermeture des fichiers
                     '''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
-                    state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
+                    Dim closeResult As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
 
                     ' If closing fails, that state is returned instead of the one from the
                     ' common tasks.
-                    If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then
+                    If (closeResult.ReadyState <> ReadyState.EnuReadyState.Ok) Then
                         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
-                        Return state
+                        Return closeResult
                     End If
 
                 End If

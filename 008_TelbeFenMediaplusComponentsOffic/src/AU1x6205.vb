@@ -401,10 +401,10 @@ Friend Class AU1x6205 : Inherits AssignedUnitModel
                 ' A NotReady result still closes all files in the working folder before returning.
                 ' Other non-Ready states return at once.
                 If myReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
-                    myReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
-                    If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                    Dim closeResult As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
+                    If closeResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
-                        Return myReadyState
+                        Return closeResult
                     End If
                 End If
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")

@@ -412,10 +412,10 @@ Class AU1x6206
                 ' When the common tasks report None, files in the working folder are still
                 ' closed before returning. Any other non-Ready state returns at once.
                 If res.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
-                    res = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
-                    If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                    Dim closeResult As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
+                    If closeResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-                        Return res
+                        Return closeResult
                     End If
                 End If
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -362,10 +362,10 @@ Friend Class AU1x6305
             ' working folder before returning. Any other value returns at once.
             If reply.ReadyState <> 1 Then
                 If reply.ReadyState = 0 Then
-                   reply = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-                   If reply.ReadyState <> 1 Then
+                   Dim closeResult As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
+                   If closeResult.ReadyState <> 1 Then
                       TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-                      Return reply
+                      Return closeResult
                    End If
                End If
                TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -477,10 +477,10 @@ Friend Class AU1x6306
             ' returned. Any other state that is not Ready is returned without cleanup.
             If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 If state.ReadyState = ReadyState.EnuReadyState.None Then
-                    state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-                    If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                    Dim closeResult As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
+                    If closeResult.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
-                        Return state
+                        Return closeResult
                     End If
                 End If
                 TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")

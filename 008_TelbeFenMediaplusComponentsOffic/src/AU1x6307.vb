@@ -499,10 +499,10 @@ Friend Class AU1x6307
 				' steps below do not run in this call.
 				If lriResult.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then	'CloseAllFilesInJalralorFolders
 
-					lriResult = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-					If lriResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+					Dim closeResult As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
+					If closeResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 						TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-						Return lriResult
+						Return closeResult
 					End If
 				End If
 				TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -549,10 +549,10 @@ Friend Class AU1x6404
             ' before the state is returned. Any other non-Ok state is returned as it is.
             If Not state.ReadyState = Assignedunit.ReadyState.EnuReadyState.Ok Then
                 If state.ReadyState = Assignedunit.ReadyState.EnuReadyState.None Then
-                    state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
-                    If Not state.ReadyState = Assignedunit.ReadyState.EnuReadyState.Ok Then
+                    Dim closeResult As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
+                    If Not closeResult.ReadyState = Assignedunit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-                        Return state
+                        Return closeResult
                     End If
                 End If
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

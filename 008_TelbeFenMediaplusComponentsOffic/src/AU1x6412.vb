@@ -417,12 +417,12 @@ Friend Class AU1x6412
             rsReturn = My.Component.TestComplete.CommonTasks()
             If rsReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 If rsReturn.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
-                    rsReturn = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
+                    Dim closeResult As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
                     ' If closing the files fails, its state replaces the Ko state returned to the
                     ' caller.
-                    If rsReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                    If closeResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Call TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
-                        Return rsReturn
+                        Return closeResult
                     End If
                 End If
                 Call TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")

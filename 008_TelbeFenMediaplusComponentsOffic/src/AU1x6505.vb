@@ -475,10 +475,10 @@ Friend Class AU1x6505
                 ' Ok_HideNextSteps still closes the working folder's files before returning. Any
                 ' other non-Ok state is returned as is.
                 If rs.ReadyState = ReadyState.EnuReadyState.None Then
-                    rs = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-                    If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                    Dim closeResult As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
+                    If closeResult.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-                        Return rs
+                        Return closeResult
                     End If
                 End If
 

@@ -351,10 +351,10 @@ Friend Class AU1x6506
                 ' For a Default state, files left open in the working folder are closed before
                 ' that state is returned. Any other non-Ok state is returned directly.
                 If (ReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None) Then
-                    ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-                    If (ReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
+                    Dim closeResult As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
+                    If (closeResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
-                        Return ReadyState
+                        Return closeResult
                     End If
                 End If
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")

@@ -630,10 +630,10 @@ Inherits AssignedUnitModel
             ' When the common tasks ask for correction, files in the working folder are still
             ' closed, but the common result is returned either way.
             If myReturn.ReadyState = ReadyState.EnuReadyState.None Then
-               myReturn = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
-               If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
+               Dim closeResult As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
+               If closeResult.ReadyState <> ReadyState.EnuReadyState.Ok Then
                   TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
-                  Return myReturn
+                  Return closeResult
                End If
             End If
             TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")

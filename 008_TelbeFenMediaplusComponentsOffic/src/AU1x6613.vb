@@ -399,10 +399,10 @@ Friend Class AU1x6613
                 ' returning. If that close fails, its state is returned instead of the warning.
                 ' Any other non-OK state returns immediately with nothing closed.
                 If auState.ReadyState = FrameWork.AssignedUnit.ReadyState.EnuReadyState.None Then
-                    auState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
-                    If auState.ReadyState <> FrameWork.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                    Dim closeResult = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
+                    If closeResult.ReadyState <> FrameWork.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-                        Return auState
+                        Return closeResult
                     End If
                 End If
 

@@ -226,6 +226,39 @@ Public Class AccessTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub SubFormAU_WantsBothLinkFields()
+        run.SetStrings("AU1x6306", "File_SourceName_1", "Commandes.accdb", "File_DestinationName_1", "Commandes.accdb",
+                       "JalralorExercise_Folder", ExerciseFolder, "HtmlWellDone", "Bien joué", "MessageBox_Title_Warning", "Attention",
+                       "Html_Response_A", "Insérez le sous-formulaire", "Html_Response_B", "Liez les champs",
+                       "Var_Form", "F_Clients", "Var_SubForm", "F_Commandes", "Var_SourceForm", "Clients", "Var_SourceSubForm", "Commandes",
+                       "Var_TableClients", "Clients", "Var_TableCommandes", "Commandes", "Var_FieldCode", "CodeClient",
+                       "General_Message_L", "Gardez les contrôles de #1", "General_Message_M", "Gardez la source de #1", "General_Message_N", "Gardez les contrôles de #1")
+        ' The practice database: clients and their orders, each with its form; the clients' form holds
+        ' the orders' form as a subform, not yet linked.
+        Using connection As New SqliteConnection("Data Source=" & Path.Combine(run.SourceFolder, "Commandes.accdb") & ";Version=3")
+            connection.Open()
+            Execute(connection, "CREATE TABLE Clients (CodeClient TEXT(10) PRIMARY KEY, Nom TEXT(50))")
+            Execute(connection, "CREATE TABLE Commandes (NumCommande COUNTER PRIMARY KEY, CodeClient TEXT(10))")
+            Execute(connection, "CREATE TABLE MSysObjects (Type INTEGER, Name TEXT, DateCreate TEXT, DateUpdate TEXT, Definition TEXT, Flags INTEGER)")
+            Execute(connection, "INSERT INTO MSysObjects (Type, Name, Definition) VALUES (2, 'F_Clients', '<Form RecordSource=""Clients""><Control ControlType=""112"" Name=""F_Commandes"" SourceObject=""F_Commandes"" /></Form>')")
+            Execute(connection, "INSERT INTO MSysObjects (Type, Name, Definition) VALUES (2, 'F_Commandes', '<Form RecordSource=""Commandes"" />')")
+        End Using
+        Dim manager = Start("1x6306")
+        ' The learner links the subform on the child field only.
+        CType(Access.Forms("F_Clients").Controls("F_Commandes"), SubForm).LinkChildFields = "CodeClient"
+        Assert.True(manager.TestCurrentAU(), run.Output.ToString())
+        Assert.Equal(0, run.LastResult.Score)
+        Assert.Equal("Liez les champs", run.LastResult.Message)
+
+        manager.StartAgain()
+        Dim subForm As SubForm = CType(Access.Forms("F_Clients").Controls("F_Commandes"), SubForm)
+        subForm.LinkChildFields = "CodeClient"
+        subForm.LinkMasterFields = "CodeClient"
+        Assert.True(manager.TestCurrentAU(), run.Output.ToString())
+        Assert.Equal(100, run.LastResult.Score)
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         run.Dispose()
         For Each left As ApplicationClass In ApplicationClass.Running

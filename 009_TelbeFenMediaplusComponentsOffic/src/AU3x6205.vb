@@ -426,6 +426,7 @@ Friend Class AU3x6205
             gWEApplicationException.ErrorNumber = enuExceptionNumber.AU3x6205_HasBravoManip_Error
             Trace.TraceError("Error : " & gWEApplicationException.ToString)
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "HasBravoManip")
+            Throw gWEApplicationException
         End Try
     End Function
 #End Region

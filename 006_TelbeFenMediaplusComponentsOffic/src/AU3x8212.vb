@@ -410,6 +410,7 @@ Friend Class AU3x8212
             e.ErrorNumber = enuExceptionNumber.AU3x8212_HasBravoManip_Error
             System.Diagnostics.Trace.TraceError("Error : " & e.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, methodName)
+            Throw e
         End Try
     End Function
 End Class

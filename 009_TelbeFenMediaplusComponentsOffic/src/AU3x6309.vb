@@ -394,6 +394,8 @@ Class AU3x6309
                         TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                         Return oCloseReadyState
                     End If
+                    DeleteJalralorDictionary()
+                    ResetRegistry()
                 End If
 
                 Return oReadyState

@@ -156,10 +156,9 @@ Namespace My.Component
 
             Try
 
-                ' The view is captured when no view is recorded yet (-1), or whenever a zoom
-                ' percent is already recorded; only a recorded view with a -1 zoom skips this
-                ' block.
-                If ApplicationManager.currentView = -1 Or ApplicationManager.currentZoomPercent <> -1 Then
+                ' The view is captured when no view or no zoom percent is recorded yet (-1);
+                ' once both are recorded this block is skipped.
+                If ApplicationManager.currentView = -1 Or ApplicationManager.currentZoomPercent = -1 Then
 
                     If ApplicationManager.Application.Documents.Count = 0 Then
 

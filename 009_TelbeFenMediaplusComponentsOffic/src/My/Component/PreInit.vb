@@ -245,6 +245,7 @@ Friend NotInheritable Class PreInit
             ' A missing user-info key and a key with no UserName value give the same message H as
             ' a missing Word key. The key path comes from the resources, not from this code.
             If regKey1 Is Nothing OrElse regKey1.GetValue("UserName") Is Nothing Then
+                If Not regKey1 Is Nothing Then regKey1.Close()
                 messageBoxData = New MessageBoxContent
                 With messageBoxData
                     .Message = resources.GetStringValue("General_Message_H")

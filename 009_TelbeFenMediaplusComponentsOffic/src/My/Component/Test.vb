@@ -13,7 +13,7 @@ Namespace My.Component
             TraceHelp.DebutTrace("Test", "HtmlEncode")
 
             For Each c As Char In text
-                If Asc(c) > 127 Then
+                If AscW(c) > 127 Then
                     ' The entity holds the UTF-16 code in decimal, so "é" becomes "&#233;".
                     result.Append(String.Format("&#{0};", Convert.ToInt32(c)))
                 Else

@@ -334,13 +334,17 @@ Public Class Registry
 
                         If adSubkey IsNot Nothing Then
 
+                            If targetKey IsNot Nothing Then targetKey.Close()
                             targetKey = adSubkey.OpenSubKey(targetKeyName, True)
+                            adSubkey.Close()
 
                         End If
 
                     End If
 
                 Next
+
+                parentKey.Close()
 
             End If
 

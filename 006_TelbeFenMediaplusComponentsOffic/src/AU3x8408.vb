@@ -129,6 +129,7 @@ Partial Friend Class AU3x8408
       fileInfo = Nothing
     End Try
 
+    TraceHelp.FinTrace(Me.GetType.ToString, "Init")
     Return MyBase.Init()
 
   End Function

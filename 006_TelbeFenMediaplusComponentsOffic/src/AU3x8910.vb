@@ -136,6 +136,7 @@ Friend Class AU3x8910
             srceAndDestInfos = Nothing
         End Try
 
+        TraceHelp.FinTrace(MyBase.GetType.ToString, "Init")
         Return MyBase.Init()
     End Function
 

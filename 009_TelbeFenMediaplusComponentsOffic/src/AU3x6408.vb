@@ -116,6 +116,7 @@ Class AU3x6408
       ' Both locals are cleared whether the copy succeeded or threw.
       vFolderInfos = Nothing : vFileInfos = Nothing
     End Try
+    TraceHelp.FinTrace(Me.GetType.ToString, "Init")
     Return MyBase.Init
   End Function
 

@@ -296,9 +296,9 @@ Friend Class AU3x899002
             ' wrapped as AU3x899002_Test_Error.
             result.Score = If(CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", _
                                                                                "GetVariable", "Bravo")) = True, 100, 0)
-            ' NoCheck is read on every call, but it only chooses between the A and B messages
-            ' when the score is 0.
-            Dim pbNoCheck As Boolean = CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", _
+            ' NoCheck is read only when the score is not 100: it only chooses between the A and
+            ' B messages when the score is 0.
+            Dim pbNoCheck As Boolean = (result.Score <> 100) AndAlso CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", _
                                                                                          "GetVariable", "NoCheck"))
 
             Dim psItemDisplayed As String

@@ -303,9 +303,9 @@ Friend Class AU3x899003
 			' change together. A value CBool cannot convert raises an exception, which is
 			' wrapped with the Test error number.
 			result.Score = If(CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "Bravo")) = True, 100, 0)
-			' Read before the branch but only used on failure, to choose between the A and B
-			' response texts.
-			Dim lbIsClickMode As Boolean = CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "NoCheck"))
+			' Read before the branch, only when the score is not 100: it is used on failure, to
+			' choose between the A and B response texts.
+			Dim lbIsClickMode As Boolean = (result.Score <> 100) AndAlso CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "NoCheck"))
 			Dim lsNoCheckVar As String
 			If result.Score = 100 Then
 				' On success the list of checked items is passed as read, without the

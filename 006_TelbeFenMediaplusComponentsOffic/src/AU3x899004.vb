@@ -209,9 +209,9 @@ Friend Class AU3x899004
             ' Non défini dans le MES, mais j'utilise le fait que Bravo vaille 1 pour évaluer si la bonne réponse a été choisie.
             result.Score = If(CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", {"Bravo"})), 100, 0)
 
-            ' NoCheck is read on every call but only matters on the failure path, where it
-            ' picks message A or message B.
-            Dim bNoCheckBoxZone As Boolean = CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", {"NoCheck"}))
+            ' NoCheck is read only when the score is not 100: it only matters on the failure
+            ' path, where it picks message A or message B.
+            Dim bNoCheckBoxZone As Boolean = (result.Score <> 100) AndAlso CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", {"NoCheck"}))
             Dim strItems As String
 
             ' Tests ok

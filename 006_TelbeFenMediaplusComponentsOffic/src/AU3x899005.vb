@@ -213,7 +213,7 @@ Friend Class AU3x899005
 
 			'récupérer le score et le message du test
 			result.Score = If(ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "Bravo"), 100, 0)
-			Dim tioNoCheck As Boolean = ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "NoCheck")
+			Dim tioNoCheck As Boolean = (result.Score <> 100) AndAlso ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "NoCheck")
 			Dim tiostrItemsLists As String
 			' A pass lists the checked items. A fail lists the items not checked, and only
 			' those lists go through HtmlEncode before being put into the message.

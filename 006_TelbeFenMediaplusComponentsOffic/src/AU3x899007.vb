@@ -212,9 +212,9 @@ Friend Class AU3x899007
       ' The score is only ever 100 or 0, taken from the "Bravo" variable of the embedded
       ' animation. A value CBool cannot convert throws, and the error is wrapped as Test_Error.
       result.Score = If(CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", New Object() {"Bravo"})), 100, 0)
-      ' NoCheck is read on every run but only decides between message A and message B when the
-      ' score is 0.
-      Dim locNoCheck As Boolean = CType(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", New Object() {"NoCheck"}), Boolean)
+      ' NoCheck is read only when the score is not 100: it only decides between message A and
+      ' message B when the score is 0.
+      Dim locNoCheck As Boolean = (result.Score <> 100) AndAlso CType(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", New Object() {"NoCheck"}), Boolean)
       Dim locItemsChecked As String
         If result.Score = 100 Then
           ' ToString throws if the animation returns Nothing. That error is wrapped as

@@ -203,9 +203,9 @@ Friend Class AU3x899008
             ' to True, otherwise 0. A value CBool cannot convert raises an exception that ends
             ' in the Test_Error wrap below.
             result.Score = If(CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "Bravo")), 100, 0)
-            ' This is read on every run but used only when the score is 0, where True picks
-            ' response A and False picks response B.
-            Dim lSilenceCorrect As Boolean = CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "NoCheck"))
+            ' This is read only when the score is not 100, since it is used only when the score
+            ' is 0, where True picks response A and False picks response B.
+            Dim lSilenceCorrect As Boolean = (result.Score <> 100) AndAlso CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "NoCheck"))
             Dim sCheckItems As String
             If result.Score = 100 Then
                 sCheckItems = My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "ItemsChecked").ToString

@@ -218,7 +218,7 @@ Friend Class AU3x899009
       ' otherwise 0. An unconvertible value throws and is wrapped as a Test error.
       result.Score = If(CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "Bravo")), 100, 0)
 
-      Dim noCheck As Boolean = CType(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "NoCheck"), Boolean)
+      Dim noCheck As Boolean = (result.Score <> 100) AndAlso CType(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "NoCheck"), Boolean)
 
       ' On success the message lists the checked items. On failure it lists the items not checked,
       ' HTML-encoded, with response A when "NoCheck" is true and response B otherwise.

@@ -200,7 +200,7 @@ Class AU3x899010
             ' The score is all or nothing: 100 when the animation's Bravo variable converts to
             ' True, otherwise 0.
             result.Score = If(CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", New Object() {"Bravo"})), 100, 0)
-            lbNoCheck = CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", New Object() {"NoCheck"}))
+            lbNoCheck = (result.Score <> 100) AndAlso CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", New Object() {"NoCheck"}))
             ' Only the passing branch reads ItemsChecked; the other branches read ItemsNotChecked
             ' instead.
             If result.Score = 100 Then

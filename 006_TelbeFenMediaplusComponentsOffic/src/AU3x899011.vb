@@ -216,7 +216,7 @@ Friend Class AU3x899011
             result.Score = If(CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", New Object() {"Bravo"})), 100, 0)
 
             'On teste les valeurs des variables qui ont été insérées dans l'animation 
-            locNoCheck = CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", New Object() {"NoCheck"}))
+            locNoCheck = (result.Score <> 100) AndAlso CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", New Object() {"NoCheck"}))
 
             ' The message branch depends on Score being exactly 100. On success, the checked
             ' list is passed on as returned. On failure, the unchecked list is HTML-encoded
@@ -228,8 +228,8 @@ Friend Class AU3x899011
                 result.Message = My.Component.Test.CreateMESItems(Me.Resources.GetBaseStringValue("Html_WellDone_MES"), locHtmlList)
             Else
                 locHtmlList = My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", New Object() {"ItemsNotChecked"}).ToString
-                ' NoCheck only chooses between response A and response B. It is read above for
-                ' every outcome but used only on failure.
+                ' NoCheck only chooses between response A and response B. It is read above only
+                ' when the score is not 100, since it is used only on failure.
                 If locNoCheck Then
                     result.Message = My.Component.Test.CreateMESItems(Me.Resources.GetBaseStringValue("Html_Response_A_MES"), My.Component.Test.HtmlEncode(locHtmlList))
                 Else

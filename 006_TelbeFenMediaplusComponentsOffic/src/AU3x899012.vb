@@ -191,9 +191,9 @@ Friend Class AU3x899012
 				"GetVariable", _
 				New Object() {"Bravo"}), Boolean), 100, 0)
 
-			' NoCheck is read every time but only matters when the score is 0. It chooses
-			' between the Html_Response_A_MES and Html_Response_B_MES texts.
-			Dim flNoCheck As Boolean = CType(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", _
+			' NoCheck is read only when the score is not 100, the only case where it matters. It
+			' chooses between the Html_Response_A_MES and Html_Response_B_MES texts.
+			Dim flNoCheck As Boolean = (result.Score <> 100) AndAlso CType(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", _
 				"GetVariable", _
 				New Object() {"NoCheck"}), Boolean)
 

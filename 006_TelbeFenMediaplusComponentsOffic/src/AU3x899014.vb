@@ -224,9 +224,9 @@ Friend Class AU3x899014
             ' CType cannot turn into a Boolean throws and is reported as Test_Error.
             result.Score = If(CType(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "Bravo"), Boolean), 100, 0)
 
-            ' Read before branching but used only on the failure path, to choose between
-            ' response A and B.
-            Dim bAucun As Boolean = CType(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "NoCheck"), Boolean)
+            ' Read before branching, only when the score is not 100: it is used only on the
+            ' failure path, to choose between response A and B.
+            Dim bAucun As Boolean = (result.Score <> 100) AndAlso CType(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "NoCheck"), Boolean)
 
             Dim sChoix As String
             If result.Score = 100 Then

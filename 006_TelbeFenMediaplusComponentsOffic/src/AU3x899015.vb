@@ -226,7 +226,7 @@ Friend Class AU3x899015
             result.Score = If(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "Bravo"), 100, 0)
 
             ' Retrieve if it was a manual or an automatic verification
-            Dim blnNoCheck As Boolean = My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "NoCheck")
+            Dim blnNoCheck As Boolean = (result.Score <> 100) AndAlso My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "NoCheck")
             Dim sVal As String
             If result.Score = 100 Then
                 ' Items the learner checked correctly are passed to the message as they are.

@@ -232,7 +232,7 @@ Class AU3x899016
 
             'Retourne le résultat du test de l'animation
             'Récupére la valeur de la variable noCheck de l'animation
-            Dim NoCheck As Boolean = CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "NoCheck"))
+            Dim NoCheck As Boolean = (result.Score <> 100) AndAlso CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "NoCheck"))
             'Récupére la valeur de la variable ItemsNotChecked de l'animation
             'Chaine de caractéres  contenant les propositions cochés par l'utilisateur dans l'animation
             Dim ItemsChecked As String

@@ -274,7 +274,7 @@ Friend Class AU3x699016
             result.Score = If(CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", {"Bravo"})), 100, 0)
 
             ' NoCheck only selects which failure message template is used below.
-            lbNoCheck = CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", {"NoCheck"}))
+            lbNoCheck = (result.Score <> 100) AndAlso CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", {"NoCheck"}))
 
             If result.Score = 100 Then
                 ' If GetVariable returns Nothing, ToString throws, and the failure is reported as

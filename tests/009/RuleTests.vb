@@ -70,6 +70,28 @@ Public Class RuleTests
     End Sub
 
     <Fact>
+    Public Sub TestComplete_GivesBackTheDictionaryListWhenTheLearnerClosedWord()
+        Const dictionaries As String = "Software\Microsoft\Shared Tools\Proofing Tools\1.0\Custom Dictionaries"
+        Using run As New WordRun()
+            run.WritePracticeFile("Spelling.docx")
+            Using key As RegistryKey = Registry.CurrentUser.CreateSubKey(dictionaries)
+                key.SetValue("1", "CUSTOM.DIC")
+            End Using
+            run.SetAUStrings("AU3x6309", "File_SourceName_1", "Spelling.docx", "File_DestinationName_1", "Spelling.docx")
+            Dim manager = run.Start(WordRun.Component, {"3x6309"}, "UseWait", "False")
+            Assert.Contains("AU 3x6309 InitComplete: Ok", run.Output.ToString())
+            Assert.Equal("JALRALOR.DIC", Registry.CurrentUser.OpenSubKey(dictionaries).GetValue("1"))
+            ' The learner closes Word, then leaves the exercise.
+            run.Word.Quit()
+            Assert.True(manager.Quit())
+            Dim restored As RegistryKey = Registry.CurrentUser.OpenSubKey(dictionaries)
+            Assert.Equal({"1"}, restored.GetValueNames())
+            Assert.Equal("CUSTOM.DIC", restored.GetValue("1"))
+            Registry.CurrentUser.DeleteSubKeyTree(dictionaries)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub PreTest_AsksForPrintLayoutAndTheExercisesBookmarks()
         Using run As New WordRun()
             run.WritePracticeFile("Envelope.docx")

@@ -807,6 +807,7 @@ Friend Class AU2x6114
 
         Finally
             'Libère la mémoire
+            If objRegLocal IsNot Nothing Then objRegLocal.Close()
             objRegLocal = Nothing
             oListVal = Nothing
 
@@ -923,16 +924,19 @@ Friend Class AU2x6114
 
             objStreamReader.Close()
 
-            strWordList.Replace(Chr(10), "")
+            strWordList = strWordList.Replace(Chr(10), "")
 
             'Boucle pour suppression de tous les mots
             For i As Integer = 0 To WordsToDelete.Length - 1
                 ' A word is removed only where it is directly followed by a carriage return,
                 ' and the match is case-sensitive. For example, with the word "abc", the text
-                ' "abc" & CR & LF & "xyz" & CR & LF becomes LF & "xyz" & CR & LF. An entry
+                ' "abc" & CR & LF & "xyz" & CR & LF becomes "xyz" & CR & LF. An entry
                 ' that is the last line of the file and has no line break after it is kept.
                 strWordList = strWordList.Replace(WordsToDelete(i) & Chr(13), "")
             Next
+
+            ' Each word is written back with its CR LF, as Office writes its dictionaries.
+            strWordList = strWordList.Replace(Chr(13), vbCrLf)
 
             'Réécriture des mots dans le fichier
             objStreamWrite = New StreamWriter(FileDico, False, Encoding.Unicode)
@@ -959,8 +963,10 @@ Friend Class AU2x6114
             Tools.Tracehelp.FinTrace(Me.GetType.ToString, "DeleteDicoWords")
             Throw myCustomException
         Finally
+            If objStreamReader IsNot Nothing Then objStreamReader.Close()
             objStreamReader = Nothing
             strWordList = Nothing
+            If objStreamWrite IsNot Nothing Then objStreamWrite.Close()
             objStreamWrite = Nothing
         End Try
 

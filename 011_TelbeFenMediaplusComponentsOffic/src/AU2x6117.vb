@@ -457,7 +457,7 @@ Friend Class AU2x6117
             loEx.ErrorNumber = enuExceptionNumber.AU2x6117_SlideShowOK_Error
             Trace.TraceError("Error : " & loEx.ToString)
             FinTrace(Me.GetType().ToString(), "SlideShowOK")
-            Throw ex
+            Throw loEx
         End Try
 
     End Function

@@ -499,7 +499,7 @@ subReader.Read()
 
             Trace.TraceError(String.Concat("Error : ", WAE.ToString))
             Tools.Tracehelp.FinTrace(Me.GetType.ToString, "GetGraphInformation")
-            Throw ex
+            Throw WAE
         Finally
             document = Nothing
             nsmgr = Nothing

@@ -220,7 +220,7 @@ Partial Friend Class AU2x6414
             Trace.TraceError("Error : " & myexception.ToString)
 
             Tracehelp.FinTrace(Me.GetType().ToString, "IsOrganigram")
-            Throw ex
+            Throw myexception
 
         Finally
 

@@ -1319,7 +1319,7 @@ Namespace My.Component
                 oException.ErrorNumber = enuExceptionNumber.PreTest_GetGraphInformation_Error
                 Trace.TraceError("Error : " & oException.ToString())
                 Tracehelp.FinTrace("PreTest", "GetGraphInformation")
-                Throw ex
+                Throw oException
             Finally
                 oXmlDocument = Nothing
                 oNamespaceManager = Nothing

@@ -1609,7 +1609,7 @@ Namespace My.Component
                 WindowsApplicationException.ErrorNumber = enuExceptionNumber.PreTest_getgraphinformation_error
                 Trace.TraceError("Error : " & WindowsApplicationException.ToString())
                 Tracehelp.FinTrace("PreTest", "GetGraphInformation")
-                Throw ex
+                Throw WindowsApplicationException
             Finally
                 xml = Nothing
                 xpathNsmgr = Nothing

@@ -262,6 +262,7 @@ Friend Class AU2x6206
 
            readyState = My.Component.PreTest.IsNumberparagraphOK(Resources, presentation, 3, shapeStateJALRALOR2_3.ShapeIndex, userParameters.NumberParagraph)
            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+               Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                Return readyState
            End If
 

@@ -347,6 +347,7 @@ Class AU2x6412
             ' Slide 2 and the tag name JALRALOR2 used in this check must match the values Test
             ' passes to CheckPresentationShape.
             If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return objReadyState
             End If
 

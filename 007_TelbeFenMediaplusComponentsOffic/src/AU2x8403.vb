@@ -342,6 +342,7 @@ Friend Class AU2x8403
             ' ####### (6) Checks if the specific paragraphs has been correctly deleted ####### 
             returnReady = My.Component.PreTest.ObjectDeletedOrAdded(Resources, presentation, 4, "JALRALOR2", True, 1, Resources.GetBaseStringValue("Var_ObjectName1"))
             If returnReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnReady
             End If
 

@@ -349,6 +349,7 @@ Friend Class AU2x8415
                'Object Deleted
                ReadyState = My.Component.PreTest.ObjectDeletedOrAdded(Resources, Presentation, 3, "JALRALOR2", True, 1, Resources.GetBaseStringValue("Var_ObjectName3"))
                If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                   Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                    Return ReadyState
                End If
 

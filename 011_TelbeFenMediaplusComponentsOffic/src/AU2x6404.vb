@@ -230,6 +230,7 @@ Friend Class AU2x6404
 
             ready = comp.PreTest.ObjectDeletedOrAdded(Resources, presentation, 4, "JALRALOR2", True, 1, Me.Resources.GetBaseStringValue("Var_ObjectName1"))
             If ready.ReadyState <> a1.ReadyState.EnuReadyState.Ok Then
+                Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ready
             End If
 

@@ -230,6 +230,7 @@ Friend Class AU2x6406
             ' The check applies to slide 4, the slide that InitComplete activated and tagged.
             oRes = My.Component.PreTest.ObjectDeletedOrAdded(Me.Resources, Me.presentation, 4, "JALRALOR2", True, 1, Me.Resources.GetBaseStringValue("Var_ObjectName1"))
             If oRes.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return oRes
             End If
 

@@ -294,6 +294,7 @@ Friend Class AU2x6409
             R = My.Component.PreTest.ObjectDeletedOrAdded(Resources, presentation, 2, "JALRALOR2", True, 1, Resources.GetBaseStringValue("Var_ObjectName2"))
 
             If R.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return R
             End If
 

@@ -247,7 +247,7 @@ Friend Class AU2x6410
 
             oReadyState = My.Component.PreTest.ObjectDeletedOrAdded(Resources, presentation, 2, "JALRALOR2", True, 1, Resources.GetBaseStringValue("Var_ObjectName2"))
             If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                Return oReadyState
+                Call Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest") : Return oReadyState
             End If
 
             oReadyState = My.Component.PreTest.FinalTasks(Resources)

@@ -223,6 +223,7 @@ Friend Class AU2x6411
 
             Result = My.Component.PreTest.ObjectDeletedOrAdded(Resources, presentation, 2, "JALRALOR2", True, 1, Resources.GetBaseStringValue("Var_ObjectName2"))
             If Result.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return Result
             End If
 

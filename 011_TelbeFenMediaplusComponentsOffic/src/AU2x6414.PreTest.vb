@@ -74,6 +74,7 @@ Partial Friend Class AU2x6414
             myReadyState = My.Component.PreTest.ObjectDeletedOrAdded(Me.Resources, myPresentation, 3, "JALRALOR2", True, 1, _
                                                                      Me.Resources.GetBaseStringValue("Var_ObjectName3"))
             If myReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return myReadyState
             End If
 

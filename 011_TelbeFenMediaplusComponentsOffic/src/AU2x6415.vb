@@ -234,6 +234,7 @@ Friend Class AU2x6415
             ' changing all of them together.
             state = My.Component.PreTest.ObjectDeletedOrAdded(Resources, presentation, 3, "JALRALOR2", True, Tools.enuTypeObject.Forme, CType(Resources, Base.V1.ResourceManager).GetBaseStringValue("Var_ObjectName3"))
             If state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return state
             End If
 

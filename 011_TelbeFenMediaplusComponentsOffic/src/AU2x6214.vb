@@ -889,6 +889,7 @@ Friend Class AU2x6214
             Throw
         Catch ex As Exception
             Dim winAppEx = New WindowsApplicationException("Une erreur est survenue durant la fonction ReInitView", ex)
+            winAppEx.ErrorNumber = CInt(enuExceptionNumber.AU2x6214_ReInitView_Error)
             Trace.TraceError("Error : " & winAppEx.ToString())
             Tracehelp.FinTrace(Me.GetType.ToString(), "ReInitView")
             Throw winAppEx

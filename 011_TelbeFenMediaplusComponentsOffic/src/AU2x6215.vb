@@ -431,9 +431,6 @@ Friend Class AU2x6215
             ' removal.
             For i As Integer = listPresentationId.Count - 1 To 0 Step -1
 
-                ' The flag is reset to True for every candidate, so after the loop it holds
-                ' the outcome of the last one visited, index 0. With no candidate at all it
-                ' stays False.
                 isFoundWith2Shape = True
 
                 'Parcours de toutes les présentations retenues
@@ -448,6 +445,9 @@ Friend Class AU2x6215
                     End If
                 Next
             Next
+
+            ' True when at least one candidate kept two shapes on each of its slides.
+            isFoundWith2Shape = listPresentationId.Count > 0
 
             'Check the custom layout of the master presentation
             For Each presentationItem As Microsoft.Office.Interop.PowerPoint.Presentation In listPresentationId

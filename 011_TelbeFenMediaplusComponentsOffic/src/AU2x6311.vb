@@ -674,6 +674,7 @@ Friend Class AU2x6311
                                     TextEffect = presentation.Slides(1).Shapes(count).TextEffect
                                 Catch
                                     objNewShape.WordArtExist = False
+                                    Continue For
                                 End Try
                                 objNewShape.WordArtExist = True
                                 objNewShape.WordArtText = TextEffect.Text

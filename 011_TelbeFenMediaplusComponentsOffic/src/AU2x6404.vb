@@ -445,7 +445,7 @@ Friend Class AU2x6404
                     ' Or on two 0/1 flags gives 1 when either axis has its labels deleted,
                     ' e.g. 0 Or 1 = 1.
                     Dim isLabelDeleteAxePrinAndSecOk = isLabelDeleteAxePrin Or isLabelDeleteAxeSec
-                    If xmlAxeSer.SelectSingleNode("c:delete", CType(xmlNameSpace, IXmlNamespaceResolver)) Is Nothing OrElse xmlAxeSer.SelectSingleNode("c:delete", CType(xmlNameSpace, IXmlNamespaceResolver)).GetAttribute("val", "") = "1" Then
+                    If xmlAxeSer Is Nothing OrElse xmlAxeSer.SelectSingleNode("c:delete", CType(xmlNameSpace, IXmlNamespaceResolver)) Is Nothing OrElse xmlAxeSer.SelectSingleNode("c:delete", CType(xmlNameSpace, IXmlNamespaceResolver)).GetAttribute("val", "") = "1" Then
                         isLabelDeleteAxeSer = 0
                     Else
                         isLabelDeleteAxeSer = 1

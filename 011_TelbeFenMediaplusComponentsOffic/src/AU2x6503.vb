@@ -636,6 +636,7 @@ Friend Class AU2x6503
                 ' The temporary presentation is closed on this path before returning, as on
                 ' the other two result paths.
                 presentationTemp.Close()
+                presentationTemp = Nothing
 
                 ' Signals that the answer is false
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
@@ -654,6 +655,7 @@ Friend Class AU2x6503
                         "Html_Response_C")
 
                 presentationTemp.Close()
+                presentationTemp = Nothing
                 ' Signals that the answer is false
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
@@ -662,6 +664,7 @@ Friend Class AU2x6503
             ' Closed before scoring so the temporary presentation does not stay open in the
             ' application.
             presentationTemp.Close()
+            presentationTemp = Nothing
 
             ' success case all data are OK
             result.Score = 100
@@ -705,6 +708,10 @@ Friend Class AU2x6503
 
         Finally
 
+            ' Closes the temporary presentation when no path above has closed it.
+            If presentationTemp IsNot Nothing Then
+                presentationTemp.Close()
+            End If
             presentationTemp = Nothing
 
         End Try

@@ -117,6 +117,7 @@ Namespace My.Component
                 Tools.Tracehelp.FinTrace("Init", "FinalTasks")
                 Throw ex1
             Finally
+                If regkey IsNot Nothing Then regkey.Close()
                 regkey = Nothing
             End Try
         End Sub

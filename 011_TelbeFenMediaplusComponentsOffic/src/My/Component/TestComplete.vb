@@ -102,8 +102,8 @@ Namespace My.Component
                         ' is created.
                         If Not regKey.GetValue("ScreenTipScheme") Is Nothing Then
                             regKey.SetValue("ScreenTipScheme", userParameters.DisplayToolTips, RegistryValueKind.DWord)
-                            regKey.Close()
                         End If
+                        regKey.Close()
                     End If
                 End If
             Catch wae As WindowsApplicationException

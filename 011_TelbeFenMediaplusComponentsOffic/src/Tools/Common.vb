@@ -209,9 +209,9 @@ Public Class Common
             For index = 1 To textRange.Words().Count - 1
                 sWords = ""
                 For indexFor = index To index + countTextRangeWord - 1
-                    ' Only indexes below the word count are added, so windows near the end hold
+                    ' Only indexes up to the word count are added, so windows near the end hold
                     ' fewer words than requested.
-                    If indexFor < textRange.Words().Count Then
+                    If indexFor <= textRange.Words().Count Then
                         sWords += textRange.Words(indexFor).Text()
                     End If
                 Next

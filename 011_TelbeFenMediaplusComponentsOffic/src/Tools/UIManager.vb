@@ -23,8 +23,8 @@ Namespace Tools
         ''' Writes the OS's localized name for one state bit. hasAccStatetext matches against this
         ''' text, so its results depend on the Windows display language.
         ''' </summary>
-        Private Declare Auto Function GetStateText Lib "oleacc.dll" (ByVal lStateBit As UInteger, <Out()> lpszState As StringBuilder, ByVal cchState As Long) As Long
-        Private Declare Auto Function GetRoleText Lib "oleacc.dll" (ByVal lRole As UInteger, <Out()> lpszRole As StringBuilder, ByVal cchRoleMax As Long) As Long
+        Private Declare Auto Function GetStateText Lib "oleacc.dll" (ByVal lStateBit As UInteger, <Out()> lpszState As StringBuilder, ByVal cchState As Integer) As Integer
+        Private Declare Auto Function GetRoleText Lib "oleacc.dll" (ByVal lRole As UInteger, <Out()> lpszRole As StringBuilder, ByVal cchRoleMax As Integer) As Integer
 
         ' Les valeurs d'un objet dans une fenêtre
         Public Enum OBJID As Integer
@@ -214,7 +214,7 @@ Namespace Tools
                     Else
                         ' A non-COM entry is a simple element with no object of its own. A match
                         ' therefore returns the container, not the element.
-                        If parent.accName(i) = sName Then 'Nous ne cherchons pas dans les sous éléments
+                        If parent.accName(ChildList(i)) = sName Then 'Nous ne cherchons pas dans les sous éléments
                             Tracehelp.FinTrace(Me.GetType.ToString, "FindAccessibleItem")
 
                             Return parent

@@ -76,7 +76,7 @@ Friend Class AU2x899001
             '***** Début de la préinitialisation de la classe *****
 
             '----- Test de la présence du fichier ".html" -----
-            Dim readyState As AU_ReadyState = My.Component.PreInit.IsHtmlFileExist(common.CombineUrl(Paths.BaseAnimatedAusUri, Resources.GetStringValue("Var_MES_Reference"), Resources.GetStringValue("HtmlContainer_FileName_MES")), Resources)
+            Dim readyState As AU_ReadyState = My.Component.PreInit.IsHtmlFileExist(common.CombineUrl(Paths.BaseAnimatedAusUri, Resources.GetStringValue("Var_MES_Reference"), Resources.GetBaseStringValue("HtmlContainer_FileName_MES")), Resources)
 
             ' Stops before the HTML container is created when the page is missing, and returns the
             ' non-OK state to the caller.

@@ -80,7 +80,7 @@ Friend Class AU2x899004
             ' BaseAnimatedAusUri/<Var_MES_Reference>/<HtmlContainer_FileName_MES>. Any state
             ' other than Ok is returned as it is, so the container is not created and
             ' MyBase.PreInit is not called.
-            Dim eRS As Base.AssignedUnit.ReadyState = My.Component.PreInit.IsHtmlFileExist(Me.Common.CombineUrl(Me.Paths.BaseAnimatedAusUri, {Me.Resources.GetStringValue("Var_MES_Reference"), Me.Resources.GetStringValue("HtmlContainer_FileName_MES")}), Me.Resources)
+            Dim eRS As Base.AssignedUnit.ReadyState = My.Component.PreInit.IsHtmlFileExist(Me.Common.CombineUrl(Me.Paths.BaseAnimatedAusUri, {Me.Resources.GetStringValue("Var_MES_Reference"), Me.Resources.GetBaseStringValue("HtmlContainer_FileName_MES")}), Me.Resources)
 
             If eRS.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 

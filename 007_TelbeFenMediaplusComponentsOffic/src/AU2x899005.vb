@@ -69,7 +69,7 @@ Friend Class AU2x899005
             ' BaseAnimatedAusUri/<Var_MES_Reference>/<HtmlContainer_FileName_MES>. A
             ' non-success state is returned as is, before the container is initialised and
             ' without calling MyBase.PreInit.
-            Dim rs As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.PreInit.IsHtmlFileExist(Common.CombineUrl(Me.Paths.BaseAnimatedAusUri, New String() {Me.Resources.GetStringValue("Var_MES_Reference"), Resources.GetStringValue("HtmlContainer_FileName_MES")}), Me.Resources)
+            Dim rs As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.PreInit.IsHtmlFileExist(Common.CombineUrl(Me.Paths.BaseAnimatedAusUri, New String() {Me.Resources.GetStringValue("Var_MES_Reference"), Resources.GetBaseStringValue("HtmlContainer_FileName_MES")}), Me.Resources)
             If rs.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return rs
             End If

@@ -132,7 +132,7 @@ Friend Class AU2x899006
 			Dim objReadyState As AssignedUnit.ReadyState
 			' The page is checked at BaseAnimatedAusUri / Var_MES_Reference /
 			' HtmlContainer_FileName_MES before the HTML container is created.
-			objReadyState = My.Component.PreInit.IsHtmlFileExist(Common.CombineUrl(Me.Paths.BaseAnimatedAusUri, Me.Resources.GetStringValue("Var_MES_Reference"), Me.Resources.GetStringValue("HtmlContainer_FileName_MES")), Me.Resources)
+			objReadyState = My.Component.PreInit.IsHtmlFileExist(Common.CombineUrl(Me.Paths.BaseAnimatedAusUri, Me.Resources.GetStringValue("Var_MES_Reference"), Me.Resources.GetBaseStringValue("HtmlContainer_FileName_MES")), Me.Resources)
 			' When the HTML page is missing, its ReadyState is returned at once. The container
 			' is not initialized and MyBase.PreInit is not called.
 			If (objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then

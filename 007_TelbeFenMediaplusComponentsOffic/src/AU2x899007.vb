@@ -74,7 +74,7 @@ Friend Class AU2x899007
 
         Try
             'charger le fichier html et visualiser son contenu
-            oResult = My.Component.PreInit.IsHtmlFileExist(Common.CombineUrl(Paths.BaseAnimatedAusUri, Resources.GetStringValue("Var_MES_Reference"), Resources.GetStringValue("HtmlContainer_FileName_MES")), Resources)
+            oResult = My.Component.PreInit.IsHtmlFileExist(Common.CombineUrl(Paths.BaseAnimatedAusUri, Resources.GetStringValue("Var_MES_Reference"), Resources.GetBaseStringValue("HtmlContainer_FileName_MES")), Resources)
 
             ' When the page is missing or not ready, that state is returned as is, and neither
             ' the container nor MyBase.PreInit is run.

@@ -54,7 +54,7 @@ Friend Class AU2x899008
         Tracehelp.DebutTrace(Me.GetType.ToString, "PreInit")
         Try
             'Verification de la presence des fichiers dans le BU commun
-            Dim reageState As AssignedUnit.ReadyState = My.Component.PreInit.IsHtmlFileExist(Common.CombineUrl(Me.Paths.BaseAnimatedAusUri, {Me.Resources.GetStringValue("Var_MES_Reference"), Me.Resources.GetStringValue("HtmlContainer_FileName_MES")}), Resources)
+            Dim reageState As AssignedUnit.ReadyState = My.Component.PreInit.IsHtmlFileExist(Common.CombineUrl(Me.Paths.BaseAnimatedAusUri, {Me.Resources.GetStringValue("Var_MES_Reference"), Me.Resources.GetBaseStringValue("HtmlContainer_FileName_MES")}), Resources)
             ' When the page is missing, the non-Ready state is returned at once and the
             ' container is not initialised. Init and Test both use that container.
             If reageState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then

@@ -145,7 +145,7 @@ Friend Class AU2x699001
         Tracehelp.DebutTrace(Me.GetType.ToString, "PreInit")
         Try
             'Verification de l'html
-            Dim pHtmlPath As String = common.CombineUrl(Me.Paths.BaseAnimatedAusUri, Resources.GetStringValue("Var_MES_Reference"), Resources.GetStringValue("HtmlContainer_FileName_MES"))
+            Dim pHtmlPath As String = common.CombineUrl(Me.Paths.BaseAnimatedAusUri, Resources.GetStringValue("Var_MES_Reference"), Resources.GetBaseStringValue("HtmlContainer_FileName_MES"))
 
             Dim value As ReadyState = My.Component.PreInit.IsHtmlFileExist(
                 pHtmlPath, Resources)

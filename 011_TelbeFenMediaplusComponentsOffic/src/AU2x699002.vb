@@ -75,7 +75,7 @@ Friend Class AU2x699002
             Dim filePath As String = Common.CombineUrl(
                 Paths.BaseAnimatedAusUri,
                 {Resources.GetStringValue("Var_MES_Reference"),
-                Resources.GetStringValue("HtmlContainer_FileName_MES")})
+                Resources.GetBaseStringValue("HtmlContainer_FileName_MES")})
 
             Dim mReady As AssignedUnit.ReadyState = My.Component.PreInit.IsHtmlFileExist(filePath, Resources)
             ' When the HTML page is missing, the check's state is returned as is. The

@@ -78,7 +78,7 @@ Friend Class AU2x699003
 
         Try
             '... Check MES file are present
-            placeHtmlFullPath = Common.CombineUrl(Paths.BaseAnimatedAusUri, Resources.GetStringValue("Var_MES_Reference"), Resources.GetStringValue("HtmlContainer_FileName_MES"))
+            placeHtmlFullPath = Common.CombineUrl(Paths.BaseAnimatedAusUri, Resources.GetStringValue("Var_MES_Reference"), Resources.GetBaseStringValue("HtmlContainer_FileName_MES"))
             locReadyState = My.Component.PreInit.IsHtmlFileExist(placeHtmlFullPath, Resources)
             ' Any state other than Ok goes back unchanged, so a missing page skips
             ' InitHtmlContainer and MyBase.PreInit.

@@ -50,7 +50,7 @@ Friend Class AU2x699004
 
             sHelpPath = Me.Common.CombineUrl(Me.Paths.BaseAnimatedAusUri, _
                                                  New String() _
-                                                     {Me.Resources.GetStringValue("Var_MES_Reference"), Me.Resources.GetStringValue("HtmlContainer_FileName_MES")})
+                                                     {Me.Resources.GetStringValue("Var_MES_Reference"), Me.Resources.GetBaseStringValue("HtmlContainer_FileName_MES")})
 
 
             eReadyState = My.Component.PreInit.IsHtmlFileExist(sHelpPath, Me.Resources)

@@ -68,7 +68,7 @@ Friend Class AU2x699005
         Tools.Tracehelp.DebutTrace(Me.GetType.ToString, "PreInit")
         Try
             'Si la page Html n'existe pas
-            Dim CurrentRS As AssignedUnit.ReadyState = My.Component.PreInit.IsHtmlFileExist(Common.CombineUrl(Paths.BaseAnimatedAusUri, Resources.GetStringValue("Var_MES_Reference"), Resources.GetStringValue("HtmlContainer_FileName_MES")), Resources)
+            Dim CurrentRS As AssignedUnit.ReadyState = My.Component.PreInit.IsHtmlFileExist(Common.CombineUrl(Paths.BaseAnimatedAusUri, Resources.GetStringValue("Var_MES_Reference"), Resources.GetBaseStringValue("HtmlContainer_FileName_MES")), Resources)
             ' When the Html page check is not Ready, its state is returned as it is. The Html
             ' container is not initialised and MyBase.PreInit is not called.
             If CurrentRS.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then

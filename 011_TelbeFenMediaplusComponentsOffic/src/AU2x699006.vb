@@ -65,7 +65,7 @@ Friend Class AU2x699006
            Dim strHtmlFilePath As String
            Tools.Tracehelp.DebutTrace(Me.GetType().ToString(), "PreInit")
            Try
-               strHtmlFilePath = Common.CombineUrl(Paths.BaseAnimatedAusUri, Resources.GetStringValue("Var_MES_Reference"), Resources.GetStringValue("HtmlContainer_FileName_MES"))
+               strHtmlFilePath = Common.CombineUrl(Paths.BaseAnimatedAusUri, Resources.GetStringValue("Var_MES_Reference"), Resources.GetBaseStringValue("HtmlContainer_FileName_MES"))
                Dim oState As AssignedUnit.ReadyState = My.Component.PreInit.IsHtmlFileExist(strHtmlFilePath, Resources)
                ' A failed existence check is returned as is, so the container is not set up and
                ' MyBase.PreInit is not reached.

@@ -73,7 +73,7 @@ Friend Class AU2x699007
         Dim State As AssignedUnit.ReadyState
 
         Try
-            HtmlFilePath = Me.Common.CombineUrl(Me.Paths.BaseAnimatedAusUri, Me.Resources.GetStringValue("Var_MES_Reference"), Me.Resources.GetStringValue("HtmlContainer_FileName_MES"))
+            HtmlFilePath = Me.Common.CombineUrl(Me.Paths.BaseAnimatedAusUri, Me.Resources.GetStringValue("Var_MES_Reference"), Me.Resources.GetBaseStringValue("HtmlContainer_FileName_MES"))
             State = My.Component.PreInit.IsHtmlFileExist(HtmlFilePath, Me.Resources)
             ' When the page check is not Ready, its state is returned as it is. The container
             ' is then not initialised and the base PreInit is not called.

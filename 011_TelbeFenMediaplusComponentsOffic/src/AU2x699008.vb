@@ -72,7 +72,7 @@ Friend Class AU2x699008
     Tracehelp.DebutTrace(Me.GetType().ToString, "PreInit")
     Try
 
-      Dim xPathString As String = Me.Common.CombineUrl(Paths.BaseAnimatedAusUri, Resources.GetStringValue("Var_MES_Reference"), Resources.GetStringValue("HtmlContainer_FileName_MES"))
+      Dim xPathString As String = Me.Common.CombineUrl(Paths.BaseAnimatedAusUri, Resources.GetStringValue("Var_MES_Reference"), Resources.GetBaseStringValue("HtmlContainer_FileName_MES"))
 
 
       Dim xResult = My.Component.PreInit.IsHtmlFileExist(xPathString, Resources)

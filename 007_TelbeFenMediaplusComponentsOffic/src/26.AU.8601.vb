@@ -454,6 +454,7 @@ Friend Class AU2x8601
                     Dim objReadyState2 As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(MyBase.Resources), Me.Paths.TemplateFolder(MyBase.Resources), MyBase.Resources)
 
                     If objReadyState2.ReadyState <> ReadyState.enuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(Me.userParameters)
                         Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return objReadyState2
                     End If

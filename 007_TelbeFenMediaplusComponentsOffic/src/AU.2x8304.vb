@@ -410,6 +410,7 @@ Class AU2x8304
                 If eTat.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim closeState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If Not closeState.ReadyState = 1 Then
+                        My.Component.TestComplete.RestoreParamApplication(savedUserParameters)
                         Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
                         Return closeState
                     End If

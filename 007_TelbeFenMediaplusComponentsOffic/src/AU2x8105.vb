@@ -408,11 +408,12 @@ Friend Class AU2x8105
 
             ' When the common tasks are not Ok, the presentation settings are not restored. On KO,
             ' the files in the working and template folders are closed first. If that close fails,
-            ' its state is returned and the application settings are not restored either.
+            ' the application settings are restored and its state is returned.
             If objReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 If objReturn.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim objReturnTest As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If objReturnTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(Me.userParameters)
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return objReturnTest
                     End If

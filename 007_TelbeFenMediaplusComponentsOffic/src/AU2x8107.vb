@@ -343,13 +343,14 @@ Friend Class AU2x8107
             If BaseReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' A Retry state skips closing the files in the working and template folders,
                 ' but application parameters are still restored. Any other non-OK state closes
-                ' those files first. If that close fails, the method returns before the
-                ' application parameters are restored.
+                ' those files first. If that close fails, the application parameters are restored
+                ' and its state is returned.
                 If BaseReadyState.ReadyState <> ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     ' The same folder cleanup is also done on the normal path below, after the
                     ' application parameters are restored.
                     BaseReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
                     If BaseReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return BaseReadyState
                     End If

@@ -354,9 +354,10 @@ Friend Class AU2x8108
 					'ferme tous les fichiers des dossiers Jalralor
 					Dim closeResult As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), MyBase.Resources)
 
-					' A failed close returns before RestoreParamApplication, so the
-					' application parameters are not restored on this path.
+					' A failed close restores the application parameters before its state is
+					' returned.
 					If (closeResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
+						My.Component.TestComplete.RestoreParamApplication(userParameters)
 						Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
 						Return closeResult
 					End If

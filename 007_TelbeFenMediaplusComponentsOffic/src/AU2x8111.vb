@@ -397,6 +397,7 @@ Friend Class AU2x8111
                    If returnedReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                        Dim readyState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                        If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                           My.Component.TestComplete.RestoreParamApplication(userParameters)
                            Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                            Return readyState
                        End If

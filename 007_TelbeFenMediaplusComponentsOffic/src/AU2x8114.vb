@@ -377,9 +377,10 @@ Friend Class AU2x8114
             If Not readystateRet.ReadyState = ReadyState.EnuReadyState.Ok Then
                 If readystateRet.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim assignedUnitState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(resources), Paths.TemplateFolder(resources), resources)
-                    ' If closing files fails on the RE_INIT path, the method returns before
-                    ' application settings and dictionaries are restored.
+                    ' If closing files fails on the RE_INIT path, the application settings are restored
+                    ' and the method returns before the dictionaries are restored.
                     If Not assignedUnitState.ReadyState = ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return assignedUnitState
                     End If

@@ -276,6 +276,7 @@ Friend Class AU2x8117
     If readyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
      readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
      If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+      My.Component.TestComplete.RestoreParamApplication(userParameters)
       Tracehelp.FinTrace(Me.GetType.ToString, System.Reflection.MethodInfo.GetCurrentMethod().Name)
       Return readyState
      End If

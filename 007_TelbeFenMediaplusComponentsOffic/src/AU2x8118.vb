@@ -329,6 +329,7 @@ Class AU2x8118
                 If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim tempState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If tempState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                         Return tempState
                     End If

@@ -455,6 +455,7 @@ Partial Friend Class AU2x8119
                     'Ferme tous les fichiers de Powerpoint Ouvert
                     rdystResult = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Resources), Me.Paths.TemplateFolder(Resources), Resources)
                     If (rdystResult.ReadyState <> ReadyState.EnuReadyState.Ok) Then
+                        My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                         Return rdystResult
                     End If

@@ -597,6 +597,7 @@ Class AU2x8201
                     ' returns.
                     Dim closeReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
                     If closeReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return closeReadyState
                     End If

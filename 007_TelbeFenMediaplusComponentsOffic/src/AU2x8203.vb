@@ -395,6 +395,7 @@ Friend Class AU2x8203
         If rs.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
           Dim closeState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
           If closeState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+            My.Component.TestComplete.RestoreParamApplication(userParameters)
             Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Return closeState
           End If

@@ -381,13 +381,13 @@ Class AU2x8204
 			clsReadyState = My.Component.TestComplete.CommonTasks(Me.Resources)
 			' Any non-Ok state from CommonTasks ends the phase here after application settings
 			' are restored. On ContextSave the files in the destination and template folders
-			' are closed first. If that fails, the method returns before the settings are
-			' restored.
+			' are closed first. If that fails, the settings are restored and its state is
+			' returned.
 			If clsReadyState.ReadyState <> Plugin.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				' If Context is Content, Architecture, Application
 				If clsReadyState.ReadyState = Plugin.AssignedUnit.ReadyState.EnuReadyState.None Then
 					clsReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-					If clsReadyState.ReadyState <> Plugin.AssignedUnit.ReadyState.EnuReadyState.Ok Then Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete") : Return clsReadyState
+					If clsReadyState.ReadyState <> Plugin.AssignedUnit.ReadyState.EnuReadyState.Ok Then My.Component.TestComplete.RestoreParamApplication(userParameters) : Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete") : Return clsReadyState
 				End If
 
 				'restore state of application

@@ -475,6 +475,7 @@ Friend Class AU2x8206
             Case Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None
                 ready = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                 If ready.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                    My.Component.TestComplete.RestoreParamApplication(userParameters)
                     Tools.Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
                     Return ready
                 End If

@@ -467,6 +467,7 @@ Friend Class AU2x8211
                 If result.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim fermetureManageableFiles As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If fermetureManageableFiles.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                         Return fermetureManageableFiles
                     End If

@@ -441,6 +441,7 @@ Friend Class AU2x8212
                         'Fermer les fichiers exécutés (instruction spécifique)
                         Dim closeResult As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                         If Not closeResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                            My.Component.TestComplete.RestoreParamApplication(userParameters)
                             Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                             Return closeResult
                         End If

@@ -344,13 +344,14 @@ Friend Class AU2x8213
             ' TACHES COMMUNES
             Dim myReadyState = My.Component.TestComplete.CommonTasks(Resources)
             ' When CommonTasks is not Ok, cleanup is cut short. On RetryCancel all files in
-            ' the folders are closed first; if that fails, its state is returned and the
-            ' application settings are not restored. Otherwise the settings are restored and
-            ' the original state is returned.
+            ' the folders are closed first; if that fails, the application settings are restored
+            ' and its state is returned. Otherwise the settings are restored and the original
+            ' state is returned.
             If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 If myReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim objReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If objReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return objReadyState
                     End If

@@ -495,12 +495,13 @@ Friend Class AU2x8215
 
                 ' Only a Fail state closes the files in the work folders. Any other non-Ok
                 ' state skips straight to restoring application settings. If closing fails,
-                ' application settings are not restored before returning.
+                ' application settings are restored before returning.
                 If (etat.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None) Then
 
                     Dim closeState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If (closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 
+                        My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                         Return closeState
                     End If

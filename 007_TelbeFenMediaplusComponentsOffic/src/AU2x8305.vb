@@ -391,6 +391,7 @@ Friend Class AU2x8305
                 If (steReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None) Then
                     Dim steReadyState2 As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If (steReadyState2.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
+                        My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return (steReadyState2)
                     End If

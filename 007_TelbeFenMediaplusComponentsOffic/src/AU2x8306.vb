@@ -380,6 +380,7 @@ Friend Class AU2x8306
                     result = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), _
                                                                                  Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(Me.savedParameters)
                         Tools.Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
                         Return result
                     End If

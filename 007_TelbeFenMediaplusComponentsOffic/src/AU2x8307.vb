@@ -425,11 +425,12 @@ Friend Class AU2x8307
                 If (readyStateReturned.ReadyState = Component_Assigned_Unit.ReadyState.EnuReadyState.None) Then
 
                     ' On a Warning, the files in the warning and template folders are closed
-                    ' first. If that fails, its own state is returned and the saved parameters
-                    ' are not restored.
+                    ' first. If that fails, the saved application parameters are restored and its
+                    ' own state is returned.
                     Dim closeAllFilesInJalralorFoldersReadyState As Component_Assigned_Unit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
 
                     If (closeAllFilesInJalralorFoldersReadyState.ReadyState <> Component_Assigned_Unit.ReadyState.EnuReadyState.Ok) Then
+                        My.Component.TestComplete.RestoreParamApplication(savedUserParameters)
                         Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
                         Return closeAllFilesInJalralorFoldersReadyState
                     End If

@@ -346,11 +346,12 @@ Class AU2x8308
             Dim _ReadyState As ReadyState = My.Component.TestComplete.CommonTasks(Me.Resources)
             If _ReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' When CommonTasks asks for RetestApplicationAndParams, the working files are
-                ' closed first. If closing fails, that state is returned and the application
-                ' parameters are not restored.
+                ' closed first. If closing fails, the application parameters are restored and
+                ' that state is returned.
                 If _ReadyState.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim _closeReadyState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If _closeReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(Me.userParameters)
                         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return _closeReadyState
                     End If

@@ -361,6 +361,7 @@ Friend Class AU2x8312
                 If res.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     res = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return res
                     End If

@@ -587,6 +587,7 @@ Friend Class AU2x8313
                     ' On ferme tout
                     Dim closeState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(userParameters)
                         'EndTrace
                         Tools.Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
                         Return closeState

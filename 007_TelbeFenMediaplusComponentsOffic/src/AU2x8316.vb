@@ -594,6 +594,7 @@ Friend Class AU2x8316
 
                     If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
+                        My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
 
                         Return returnState

@@ -424,6 +424,7 @@ Friend Class AU2x8317
                     Dim locall_readystate2 As AssignedUnit.ReadyState
                     locall_readystate2 = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If locall_readystate2.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(Me.savedUserParameters)
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return locall_readystate2
                     End If

@@ -479,18 +479,18 @@ Friend Class AU2x8318
             If ras.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 If ras.ReadyState = ReadyState.EnuReadyState.None Then
                     ' The None state alone first closes every file in the working and template
-                    ' folders. A failure there is returned before the user configuration is
-                    ' restored.
+                    ' folders. A failure there restores the user configuration and is returned.
                     Dim ras2 As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If ras2.ReadyState = ReadyState.EnuReadyState.Ok Then
                     Else
+                        My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return ras2
                     End If
                 End If
 
-                ' Restores the application settings for every state other than Ready except a
-                ' failed close above.
+                ' Restores the application settings for every state other than Ready, as a
+                ' failed close above does.
                 My.Component.TestComplete.RestoreParamApplication(userParameters)
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return ras

@@ -421,6 +421,7 @@ Friend Class AU2x8319
                     '-- Ferme tous les fichiers visibles et cachés des dossiers Jalralor
                     Dim oCloseReadyState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If oCloseReadyState.ReadyState <> 1 Then
+                        My.Component.TestComplete.RestoreParamApplication(userParameters)
                         TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                         Return oCloseReadyState
                     End If

@@ -358,9 +358,10 @@ Friend Class AU2x8321
                                                                                    Paths.TemplateFolder(Resources),
                                                                                    Resources)
 
-                    ' If closing fails, the application settings are not restored on this
-                    ' path.
+                    ' If closing fails, the application settings are restored before its state is
+                    ' returned.
                     If rsReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                         Return rsReturn
                     End If

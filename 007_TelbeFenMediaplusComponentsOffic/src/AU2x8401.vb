@@ -334,12 +334,13 @@ Friend Class AU2x8401
             Dim readyTaskResult As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Resources)
 
             ' When the common step fails, files in the platform folders are closed only for
-            ' TestCompleteError. Application settings are then restored unless that close also
+            ' TestCompleteError. Application settings are then restored, also when that close
             ' fails. Presentation settings are not restored on this path.
             If readyTaskResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 If readyTaskResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     readyTaskResult = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If readyTaskResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(appUserParameters)
                         Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                         Return readyTaskResult
                     End If

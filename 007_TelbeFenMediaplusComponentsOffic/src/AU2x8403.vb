@@ -597,6 +597,7 @@ Friend Class AU2x8403
                     ' that step.
                     Dim retour As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If retour.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return retour
                     End If

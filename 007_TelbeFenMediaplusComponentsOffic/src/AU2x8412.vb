@@ -328,10 +328,11 @@ Friend Class AU2x8412
             If OReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 If OReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     ' After a test error, all files in the working and template folders are closed
-                    ' first. If that close fails, its state is returned at once and the
-                    ' application settings are not restored.
+                    ' first. If that close fails, the application settings are restored and its state
+                    ' is returned at once.
                     Dim OReadyState2 As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
                     If OReadyState2.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tracehelp.FinTrace(Me.[GetType]().ToString(), "TestComplete")
                         Return OReadyState2
                     End If

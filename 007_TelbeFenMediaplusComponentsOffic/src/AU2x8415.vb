@@ -487,11 +487,12 @@ Friend Class AU2x8415
                Dim ReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Resources)
                If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    ' On FAIL, files in the working and template folders are closed before the
-                   ' application settings are restored. If that close does not return YES, its
-                   ' state is returned and the settings are not restored.
+                   ' application settings are restored. If that close does not return YES, the
+                   ' settings are restored and its state is returned.
                    If ReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                        Dim closeState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                        If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                           My.Component.TestComplete.RestoreParamApplication(userParameters)
                            Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                            Return closeState
                        End If

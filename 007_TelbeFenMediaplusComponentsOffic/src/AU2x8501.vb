@@ -384,10 +384,11 @@ Friend Class AU2x8501
             If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 If (ReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None) Then
                     ' On InvalidCritical, all files in the Jalralor folders are closed first.
-                    ' If that fails, its state is returned at once and the application
-                    ' settings are not restored.
+                    ' If that fails, the application settings are restored and its state is
+                    ' returned at once.
                     Dim result As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return result
                     End If

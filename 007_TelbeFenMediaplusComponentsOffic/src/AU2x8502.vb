@@ -486,12 +486,13 @@ Friend Class AU2x8502
 			r = My.Component.TestComplete.CommonTasks(Resources)
 			If r.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				' The prerequisites-not-ready case closes the files first. If that close
-				' fails, the method returns without restoring application parameters. On every
-				' other non-READY path, only application parameters are restored before
+				' fails, the method restores the application parameters and returns its state.
+				' On every other non-READY path, only application parameters are restored before
 				' returning.
 				If r.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
 					r = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
 					If r.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+						My.Component.TestComplete.RestoreParamApplication(userParameters)
 						Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
 						Return r
 					End If

@@ -415,11 +415,12 @@ Friend Class AU2x8503
             enuReadyState = My.Component.TestComplete.CommonTasks(Resources)
             If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only when the returned state's value is 0 are the working folders emptied first.
-                ' If that fails, its state is returned and the application parameters are not
-                ' restored.
+                ' If that fails, the application parameters are restored and its state is
+                ' returned.
                 If enuReadyState.ReadyState = 0 Then
                     enuCloseReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
                     If enuCloseReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return enuCloseReadyState
                     End If

@@ -421,6 +421,7 @@ Friend Class AU2x8504
                     returnTestComplete2 = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(MyBase.Resources), Me.Paths.TemplateFolder(MyBase.Resources), MyBase.Resources)
                     ' vérification de la bonne execution de l'instruction 
                     If returnTestComplete2.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(Me.userParameters)
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return returnTestComplete2
                     End If

@@ -374,6 +374,7 @@ Class AU2x8506
           ' On ferme tous les classeurs ouvert sur le client JALRALOR
           oReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
           If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
+            My.Component.TestComplete.RestoreParamApplication(userParameters)
             Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Return oReadyState
           End If

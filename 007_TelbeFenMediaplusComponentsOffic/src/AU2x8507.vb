@@ -417,13 +417,14 @@ Friend Class AU2x8507
         Tracehelp.DebutTrace(Me.GetType.ToString, "TestComplete")
         Try
             ' When this is not ReadyOk, files in the working folders are closed only on
-            ' ReadyKo. Application settings are restored in both cases, unless closing files
-            ' fails, in which case the method returns before restoring them.
+            ' ReadyKo. Application settings are restored in both cases, also when closing files
+            ' fails, whose state is then returned.
             Dim oRs As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Resources)
             If oRs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 If oRs.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim oRsClose As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If oRsClose.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return oRsClose
                     End If

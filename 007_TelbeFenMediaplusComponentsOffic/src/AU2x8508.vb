@@ -437,14 +437,15 @@ Friend Class AU2x8508
                 Case Else
                     ' On a User_error, files left open in the working and template folders are
                     ' closed first. On any other failure, application settings are still restored
-                    ' before returning. If that close fails, the method returns before the
-                    ' restore.
+                    ' before returning. If that close fails, the settings are restored and its state
+                    ' is returned.
                     If _readyState.ReadyState = ReadyState.EnuReadyState.None Then
                         'S'il existe un document JalralorPres
                         Dim closeReadyState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Resources), Me.Paths.TemplateFolder(Resources), Resources)
                         Select Case closeReadyState.ReadyState
                             Case ReadyState.EnuReadyState.Ok
                             Case Else
+                                My.Component.TestComplete.RestoreParamApplication(Me.savedUserParameters)
                                 Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                                 Return closeReadyState
                         End Select

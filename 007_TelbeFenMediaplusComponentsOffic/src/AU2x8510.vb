@@ -455,6 +455,7 @@ Friend Class AU2x8510
                                                                                                 Me.Resources)
 
                     If irs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(UserParameters)
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return irs
                     End If

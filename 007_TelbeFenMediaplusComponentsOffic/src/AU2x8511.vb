@@ -535,9 +535,10 @@ Class AU2x8511
                 ' the working file are skipped on this path.
                 If oReadyState.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim oCloseReadyState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-                    ' A failure here returns before RestoreParamApplication, so application
-                    ' settings stay unrestored on that path.
+                    ' A failure here restores the application settings before its state is
+                    ' returned.
                     If oCloseReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(Me.userParameters)
                         Tracehelp.FinTrace(Me.GetType.ToString, NameOf(TestComplete))
                         Return oCloseReadyState
                     End If

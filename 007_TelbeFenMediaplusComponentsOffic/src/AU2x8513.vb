@@ -405,6 +405,7 @@ Friend Class AU2x8513
 
 					initStatusTmp = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
 					If initStatusTmp.ReadyState <> ReadyState.EnuReadyState.Ok Then
+						My.Component.TestComplete.RestoreParamApplication(Me.userParameters)
 						Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
 						Return initStatusTmp
 					End If

@@ -516,12 +516,13 @@ Friend Class AU2x8515
             If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' In the waiting state the files in the working and template folders are
-                ' closed first; if that fails its result is returned and application settings
-                ' are not restored.
+                ' closed first; if that fails, application settings are restored and its result
+                ' is returned.
                 If result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim resultTemp As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If resultTemp.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
+                        My.Component.TestComplete.RestoreParamApplication(Me.userParameters)
                         Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return resultTemp
                     End If

@@ -827,6 +827,7 @@ Class AU2x8516
                     ret = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(MyBase.Resources), Paths.TemplateFolder(MyBase.Resources), MyBase.Resources)
 
                     If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(savedUserParameters)
                         Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                         Return ret
                     End If

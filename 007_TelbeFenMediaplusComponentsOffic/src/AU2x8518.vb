@@ -540,10 +540,11 @@ Friend Class AU2x8518
                 If ipiReadyState.ReadyState = AssignedUnit.ReadyState.enuReadyState.None Then
                     'IF a Help message was returned by the verification function it means that the user has other files open other than files corresponding to templates. Close them.
                     Dim IpiReadyStateOverload As AssignedUnit.ReadyState
-                    ' A failure here returns before RestoreParamApplication, so the
-                    ' application settings stay unrestored on that path.
+                    ' A failure here restores the application settings before its state is
+                    ' returned.
                     IpiReadyStateOverload = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Resources), Me.Paths.TemplateFolder(Resources), Me.Resources)
                     If IpiReadyStateOverload.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(Me.userParameters)
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return IpiReadyStateOverload
                     End If

@@ -484,12 +484,13 @@ Class AU2x8520
             If rslt.ReadyState <> ReadyState.EnuReadyState.Ok Then
 
                 ' On a save failure, the working and template folders are cleared before the
-                ' application settings are restored. If clearing fails, the method returns before
-                ' RestoreParamApplication runs.
+                ' application settings are restored. If clearing fails, RestoreParamApplication
+                ' runs before the method returns.
                 If rslt.ReadyState = ReadyState.EnuReadyState.None Then
                     'End tasks
                     Dim rsltClose = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Resources), Me.Paths.TemplateFolder(Resources), Resources)
                     If rsltClose.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(Me.userParameters)
                         Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return rsltClose
                     End If

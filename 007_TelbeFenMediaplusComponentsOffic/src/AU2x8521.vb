@@ -594,6 +594,7 @@ Class AU2x8521
 
                     If CloseAllFilesInJalralorFoldersCommonTask.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
+                        Call My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                         Return CloseAllFilesInJalralorFoldersCommonTask
 

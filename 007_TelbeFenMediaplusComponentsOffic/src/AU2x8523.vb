@@ -383,6 +383,7 @@ Friend Class AU2x8523
 
                     Dim resultCloseFiles As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If Not resultCloseFiles.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(Me.userParameters)
                         Tools.Tracehelp.FinTrace(MyBase.GetType.ToString, "TestComplete")
                         Return resultCloseFiles
                     End If

@@ -385,6 +385,7 @@ Friend Class AU2x8524
                 If testCompleteState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim closeState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(userParameters)
                         'Trace debug
                         Tracehelp.FinTrace(MyBase.GetType.ToString, "TestComplete")
                         Return closeState

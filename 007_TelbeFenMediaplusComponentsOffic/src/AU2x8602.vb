@@ -455,10 +455,11 @@ Friend Class AU2x8602
                 ' returning; presentation parameters are not.
                 If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
 
-                    ' A non-ready result here is returned before RestoreParamApplication runs.
+                    ' A non-ready result here is returned after RestoreParamApplication runs.
                     Dim st As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
                     If st.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
+                        My.Component.TestComplete.RestoreParamApplication(userParameters)
                         'On lance une trace pour le suivi du code
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
 

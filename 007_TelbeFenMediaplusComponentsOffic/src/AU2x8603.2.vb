@@ -155,12 +155,13 @@ Partial Class AU2x8603
             ' When the common tasks return a state other than Ok, the presentation settings
             ' are not restored and the working file is not closed. On the message state, files
             ' in the working and template folders are closed. The application settings are
-            ' restored before returning unless that file closing fails.
+            ' restored before returning, also when that file closing fails.
             If Not (myReadyState.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 If myReadyState.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     ' Fermer tous les fichiers ouvert dans les dossiers utilisé par JALRALOR
                     Dim toto As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If Not (toto.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
+                        My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return toto
                     End If

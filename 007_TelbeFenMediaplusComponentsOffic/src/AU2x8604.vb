@@ -328,6 +328,7 @@ Friend Class AU2x8604
                 If returnObj.ReadyState = 0 Then
                     Dim returnObjClose As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If Not returnObjClose.ReadyState = 1 Then
+                        My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return returnObjClose
                     End If

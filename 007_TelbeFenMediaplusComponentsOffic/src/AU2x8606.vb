@@ -352,6 +352,7 @@ Friend Class AU2x8606
                 If Resultat.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim oResultat As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If oResultat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(Me.userParameters)
                         Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return oResultat
                     End If

@@ -426,6 +426,7 @@ Class AU2x8607
                 If CommonTasksResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim CloseAllFilesResult As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Resources), Me.Paths.TemplateFolder(Resources), Me.Resources)
                     If CloseAllFilesResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
 
                         Return CloseAllFilesResult

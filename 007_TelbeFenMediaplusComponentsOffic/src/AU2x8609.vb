@@ -342,12 +342,12 @@ Friend Class AU2x8609
                 'On vérifie si on n'est pas dans un cas degradée
                 If etat.ReadyState = ReadyState.EnuReadyState.None Then
                     ' When CommonTasks reports No, the files in the working and template folders
-                    ' are closed first. If that closing fails, its own state is returned so the
-                    ' learner sees the closing error, and the application settings are left
-                    ' unrestored.
+                    ' are closed first. If that closing fails, the application settings are restored
+                    ' and its own state is returned so the learner sees the closing error.
                     Dim status As ReadyState
                     status = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If status.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(Me.userParameters)
                         'Si cette tache ne s'est pas executée correctement, on retourne no afin d'avoir les 
                         'messages d'erreur de ces taches.
                         Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")

@@ -446,9 +446,10 @@ Friend Class AU2x8611
 
                     Dim closeReadyState As Client.Plugin.Base.AssignedUnit.ReadyState
                     closeReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)
-                    ' If closing fails, its state is returned and RestoreParamApplication is not
-                    ' called on this path.
+                    ' If closing fails, RestoreParamApplication is called before its state is
+                    ' returned.
                     If closeReadyState.ReadyState <> 1 Then
+                        My.Component.TestComplete.RestoreParamApplication(userParameters)
                         FinTrace(Me.GetType.ToString, "TestComplete")
                         Return closeReadyState
                     End If

@@ -403,6 +403,7 @@ Friend Class AU2x6603
                 If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim stateCloseAllFiles = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If stateCloseAllFiles.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(Me.userParameters)
                         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return stateCloseAllFiles
                     End If

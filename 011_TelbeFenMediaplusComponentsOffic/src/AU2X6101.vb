@@ -384,12 +384,13 @@ Friend Class AU2x6101
             'Traitements communs vis à vis du site support ( Fermeture et echange des fichiers) 
             RsltForPreTFct = My.Component.TestComplete.CommonTasks(Resources)
             ' Only a KO state triggers closing the files in the working and template folders.
-            ' If that closing fails, its state is returned and the user parameters are not
-            ' restored.
+            ' If that closing fails, the user parameters are restored and its state is
+            ' returned.
             If RsltForPreTFct.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 If RsltForPreTFct.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     RsltForCloseFct = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If RsltForCloseFct.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(userParameters)
                         'Fermeture de la pile des appels
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return RsltForCloseFct

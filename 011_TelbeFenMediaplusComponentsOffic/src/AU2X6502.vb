@@ -440,6 +440,7 @@ Friend Class AU2x6502 : Inherits AssignedUnitModel
                     ready = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
 
                     If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return ready
                     End If

@@ -265,6 +265,7 @@ Friend Class AU2x6102
                 If state.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim closeState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If closeState.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return closeState
                     End If

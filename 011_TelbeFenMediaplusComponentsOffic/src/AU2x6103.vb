@@ -267,7 +267,7 @@ Friend Class AU2x6103
                 If returnState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim returnStateCloseFiles As AssignedUnit.ReadyState
                     returnStateCloseFiles = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If returnStateCloseFiles.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete") : Return returnStateCloseFiles
+                    If returnStateCloseFiles.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then My.Component.TestComplete.RestoreParamApplication(userParameters) : Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete") : Return returnStateCloseFiles
                 End If
                 ' Restauration des paramètres utilisateur
                 My.Component.TestComplete.RestoreParamApplication(userParameters)

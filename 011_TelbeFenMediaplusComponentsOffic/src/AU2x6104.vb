@@ -318,6 +318,7 @@ Friend Class AU2x6104
                 If rdyReady.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim rdyReadyReturn As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If rdyReadyReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return rdyReadyReturn
                     End If

@@ -371,9 +371,10 @@ Friend Class AU2x6106
                     ' restores the application settings.
                     If rs.ReadyState = ReadyState.EnuReadyState.None Then
                         Dim readyStateCloseFiles As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-                        ' If closing fails during a stop, the method returns before
-                        ' RestoreParamApplication runs.
+                        ' If closing fails during a stop, RestoreParamApplication runs before the
+                        ' method returns.
                         If readyStateCloseFiles.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                            My.Component.TestComplete.RestoreParamApplication(Me.userParameters)
                             Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                             Return readyStateCloseFiles
                         End If

@@ -510,8 +510,9 @@ FinBien:
                     pioCloseResult = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
                     If (pioCloseResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 
+                        My.Component.TestComplete.RestoreParamApplication(Me.userParameters)
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
-                        ' When this close fails, the application settings are not restored and the
+                        ' When this close fails, the application settings are restored and the
                         ' close result is returned instead.
                         Return pioCloseResult
                     End If

@@ -341,13 +341,14 @@ Friend Class AU2x6108
             If readystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' ReadySuccessClose closes the files before restoring application settings. If
-                ' that close fails, it returns without restoring them. Presentation settings
+                ' that close fails, it restores them and returns its state. Presentation settings
                 ' are not restored on this branch.
                 If readystate.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     'l'utilisateur a cliquer sur le oui
                     Dim readystateClose As AssignedUnit.ReadyState
                     readystateClose = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If readystateClose.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return readystateClose
                     End If

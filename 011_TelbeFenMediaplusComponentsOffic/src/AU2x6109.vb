@@ -440,6 +440,7 @@ Friend Class AU2x6109
                 If renStatus.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim rsCheck As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If rsCheck.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(Me.userParameters)
                         Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
                         Return rsCheck
                     End If

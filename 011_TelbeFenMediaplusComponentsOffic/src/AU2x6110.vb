@@ -261,12 +261,12 @@ Friend Class AU2x6110
 
             ' On any non-Ok state, the user's application settings are restored before that state
             ' is returned. Files in the working and template folders are force-closed only when
-            ' the state is Error, and if that close fails, its own state is returned without
-            ' restoring the settings.
+            ' the state is Error, and if that close fails, the settings are restored and its own
+            ' state is returned.
             If oUserrc.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 If oUserrc.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim rc As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-                    If rc.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete") : Return rc
+                    If rc.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then My.Component.TestComplete.RestoreParamApplication(Me.userParameters) : Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete") : Return rc
                 End If
 
                 My.Component.TestComplete.RestoreParamApplication(Me.userParameters)

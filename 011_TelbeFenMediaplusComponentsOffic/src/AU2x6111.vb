@@ -401,8 +401,8 @@ Class AU2x6111
             state = My.Component.TestComplete.CommonTasks(Me.Resources)
             If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On Fatal, files in the working and template folders are closed first. If
-                ' that close fails, its own state is returned and the application settings are
-                ' not restored.
+                ' that close fails, the application settings are restored and its own state is
+                ' returned.
                 If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     ' close all files from jalralor folder : mandatory when Powerpoint or dialog box of key to activate is opened
                     Dim ReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources),
@@ -410,6 +410,7 @@ Class AU2x6111
                                                         Me.Resources)
                     ' This state replaces the CommonTasks state in the return.
                     If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
                         Return ReadyState
                     End If

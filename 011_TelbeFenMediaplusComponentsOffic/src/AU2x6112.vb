@@ -493,6 +493,7 @@ Friend Class AU2x6112 : Inherits AssignedUnitModel
                     Dim closeState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
+                        My.Component.TestComplete.RestoreParamApplication(Me.userParameters)
                         Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return closeState
 

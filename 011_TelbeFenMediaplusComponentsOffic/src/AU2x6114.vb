@@ -569,6 +569,7 @@ Friend Class AU2x6114
 
                     'On quitte si on a un problème
                     If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(Me.userParameters)
                         Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                         Return state
                     End If

@@ -381,10 +381,11 @@ Friend Class AU2x6115
             If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' On abort, files in the working and template folders are closed first. If that
-                ' fails, the method returns before the user settings are restored.
+                ' fails, the user settings are restored and the method returns its state.
                 If objReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim objCloseReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
                     If objCloseReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return objCloseReadyState
                     End If

@@ -382,6 +382,7 @@ Friend Class AU2x6116
                     'Suppression de tous les fichiers qui sont situés dans le dossier UserPath et TemplatePath
                     Dim res As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If res.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(savedParameters)
                         Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return res
                     End If

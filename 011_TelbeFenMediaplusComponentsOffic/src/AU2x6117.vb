@@ -349,11 +349,12 @@ Friend Class AU2x6117
             lioResult = My.Component.TestComplete.CommonTasks(Resources)
             If lioResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 ' Only Ko closes files in the working and template folders. If that close fails,
-                ' its state is returned and the application parameters are not restored. Any other
+                ' the application parameters are restored and its state is returned. Any other
                 ' non-Ok state skips the closing but still restores them.
                 If lioResult.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.None Then
                     Dim lioReadyState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
                     If lioReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(userParameters)
                         FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return lioReadyState
                     End If

@@ -328,6 +328,7 @@ Friend Class AU2x6118
                 If oResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim oCloseResult As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If oCloseResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return oCloseResult
                     End If

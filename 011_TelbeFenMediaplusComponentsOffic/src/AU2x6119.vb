@@ -440,6 +440,7 @@ Friend Class AU2x6119
                     'Fermeture de tous les classeurs présents dans les dossiers Jalralor et templates ainsi que les autres applications Office.
                     Dim readystateCloseExcel As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(resources), Paths.TemplateFolder(resources), resources)
                     If readystateCloseExcel.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return readystateCloseExcel
                     End If

@@ -406,11 +406,12 @@ REM --> Fin trace
                 ' State 0 from CommonTasks still closes the files in the Jalralor folders. Any
                 ' other non-1 state skips that step. Both paths restore only the application
                 ' parameters, not the presentation ones, and return the CommonTasks state unless
-                ' the close fails.
+                ' the close fails, whose state is then returned.
                 If rdy.ReadyState = 0 Then
                     'Cas où la configuration du focus supérieure ou égale à 800*600.
                     Dim rdyClose As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Paths.TemplateFolder(Resources), Resources)
                     If rdyClose.ReadyState <> 1 Then
+                        My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return rdyClose
                     End If

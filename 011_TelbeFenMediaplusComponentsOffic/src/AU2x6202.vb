@@ -514,11 +514,12 @@ Friend Class AU2x6202
             If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Dim readyStateJalralor As ReadyState
                 ' If the common tasks report No_Ready, the files in the working folders are
-                ' closed first. If that fails, its state is returned as is and no settings are
-                ' restored.
+                ' closed first. If that fails, the application settings are restored and its state
+                ' is returned as is.
                 If objReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     readyStateJalralor = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If readyStateJalralor.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return readyStateJalralor
                     End If

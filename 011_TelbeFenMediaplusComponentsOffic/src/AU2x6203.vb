@@ -409,6 +409,7 @@ Friend Class AU2x6203
                     Dim myState2 As AssignedUnit.ReadyState
                     myState2 = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
                     If myState2.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(savedParameters)
                         Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                         Return myState2
                     End If

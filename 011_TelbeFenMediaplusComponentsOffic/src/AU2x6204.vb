@@ -464,6 +464,7 @@ Friend Class AU2x6204
                     ' Other non-ready states just restore the application settings and return.
                     Dim vReturnTestComplete As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If vReturnTestComplete.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(userParams)
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return vReturnTestComplete
                     End If

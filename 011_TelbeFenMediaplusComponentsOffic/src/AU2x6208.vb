@@ -343,11 +343,12 @@ Friend Class AU2x6208
             ' The common tasks decide whether the normal cleanup below runs at all.
             If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only readyNO closes the files left in the working and template folders. If that
-                ' closing fails, its state is returned at once and the application settings are
-                ' not restored.
+                ' closing fails, the application settings are restored and its state is returned
+                ' at once.
                 If objReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim objReadyState2 As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
                     If objReadyState2.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(userParameters)
                         AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return objReadyState2
                     End If

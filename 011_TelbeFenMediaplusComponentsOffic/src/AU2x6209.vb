@@ -523,7 +523,7 @@ Class AU2x6209
 
 	''' <summary>
 	''' When CommonTasks is not Ready, only a FatalError closes the files. Application settings
-	''' are still restored in that branch unless the close itself fails.
+	''' are still restored in that branch, also when the close itself fails.
 	''' </summary>
 	Public Overrides Function TestComplete() As AssignedUnit.ReadyState
 		Tracehelp.DebutTrace(Me.GetType.ToString(), "TestComplete")
@@ -537,13 +537,14 @@ Class AU2x6209
 				If newReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
 					Dim readyState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Resources), Me.Paths.TemplateFolder(Resources), Resources)
 					If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+						My.Component.TestComplete.RestoreParamApplication(userParameters)
 						Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
 						Return readyState
 					End If
 				End If
 
 				' This is reached for every non-Ready state except a failed close after a
-				' FatalError.
+				' FatalError, which restores them itself.
 				My.Component.TestComplete.RestoreParamApplication(userParameters)
 				Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
 				Return newReadyState

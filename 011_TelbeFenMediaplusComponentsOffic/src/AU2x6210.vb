@@ -515,6 +515,7 @@ Class AU2x6210
                 If readyStateResult.ReadyState = ReadyState.EnuReadyState.None Then
                     readyStateResult = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(resources), Paths.TemplateFolder(resources), resources)
                     If readyStateResult.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(userParameters)
                         tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return readyStateResult
                     End If

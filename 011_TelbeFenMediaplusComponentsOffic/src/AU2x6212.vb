@@ -615,6 +615,7 @@ Friend Class AU2x6212
                 If result.ReadyState = EnuReadyState.None Then ' Il reste des fichiers
                     Dim closeResult As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If closeResult.ReadyState <> EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(m_userParameters)
                         Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
                         Return closeResult
                     End If

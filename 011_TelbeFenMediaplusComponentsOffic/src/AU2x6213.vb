@@ -337,6 +337,7 @@ Friend Class AU2x6213
 					'Fermeture de tous les fichier présent dans les dossiers JALRALOR
 					Dim res As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
 					If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+						My.Component.TestComplete.RestoreParamApplication(userParameters)
 						Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
 						Return res
 					End If

@@ -570,6 +570,7 @@ Friend Class AU2x6214
                     ' Failed. Any other non-Ok state skips this step.
                     _ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Resources), Me.Paths.TemplateFolder(Resources), Resources)
                     If _ReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(Me.userParameters)
                         Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                         Return _ReadyState
                     End If

@@ -321,13 +321,14 @@ Friend Class AU2x6215
         Try
             objReadyState = My.Component.TestComplete.CommonTasks(Resources)
             If objReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                ' On Cancel, files are closed first and application settings are restored only
-                ' if closing succeeds. Any other non-Ok state just restores the settings and
+                ' On Cancel, files are closed first and application settings are restored whether
+                ' or not closing succeeds. Any other non-Ok state just restores the settings and
                 ' is returned.
                 If objReadyState.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     'close all file PP/Word in Jalralor Folder and all file in Templates Folder
                     objReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If objReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return objReadyState
                     End If

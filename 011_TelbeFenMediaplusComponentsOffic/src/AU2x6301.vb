@@ -342,13 +342,14 @@ Friend Class AU2x6301
         Try
             Dim isAppInstalled As pb.AssignedUnit.ReadyState = cp.TestComplete.CommonTasks(Resources)
             ' After a No state, the files in the working and template folders are closed
-            ' first. A failed close returns at once without restoring settings. A successful
+            ' first. A failed close restores the settings and returns at once. A successful
             ' close leads to Yes being returned below. Any other non-Yes state is returned
             ' unchanged after the application settings are restored.
             If isAppInstalled.ReadyState <> pb.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 If isAppInstalled.ReadyState = pb.AssignedUnit.ReadyState.EnuReadyState.None Then
                     isAppInstalled = cp.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If isAppInstalled.ReadyState <> pb.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        cp.TestComplete.RestoreParamApplication(userParameters)
                         at.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return isAppInstalled
                     End If

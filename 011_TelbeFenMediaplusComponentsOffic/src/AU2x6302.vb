@@ -437,6 +437,7 @@ Friend Class AU2x6302
                 If returnValues.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     returnValues = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If returnValues.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(savedUserParameters)
                         Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                         Return returnValues
                     End If

@@ -382,6 +382,7 @@ Friend Class AU2x6303
                     'Fermer les fichiers ouverts durant le test
                     loError = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If Not loError.ReadyState = EnuRes.OK Then
+                        My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return loError
                     End If

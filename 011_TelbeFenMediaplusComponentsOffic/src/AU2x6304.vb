@@ -585,6 +585,7 @@ Friend Class AU2x6304
                     'Fermeture de tous les fichiers dans les dossiers Jalralor (Dossiers Jalralor ,Dossier template et Macro Folder )
                     Dim _readyState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If _readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(Me.userParameters)
                         'fin trace
                         Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
                         Return _readyState

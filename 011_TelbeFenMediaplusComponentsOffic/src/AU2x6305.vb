@@ -347,6 +347,7 @@ Friend Class AU2x6305
                     ' and in working folder
                     lrsReturn = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If lrsReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(userParams)
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return lrsReturn
                     End If

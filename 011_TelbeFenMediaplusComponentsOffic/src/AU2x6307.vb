@@ -442,13 +442,14 @@ Friend Class AU2x6307
             nReadyState = My.Component.TestComplete.CommonTasks(Me.Resources)
             ' On any non-Ok result, only the application settings are restored, not the
             ' presentation settings. On None, files are closed first. If that close fails, the
-            ' method returns before the application settings are restored.
+            ' application settings are restored and its state is returned.
             If nReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 If nReadyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     'Stop and close all files in the Jalralor Folders, in the PowerPoint application
                     Dim nReadyState2 As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If nReadyState2.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return nReadyState2
                     End If

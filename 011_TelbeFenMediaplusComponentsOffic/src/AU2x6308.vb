@@ -396,6 +396,7 @@ Friend Class AU2x6308
                 If returnReadyState.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim returnReadyStateClose As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
                     If returnReadyStateClose.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return returnReadyStateClose
                     End If

@@ -392,11 +392,12 @@ Friend Class AU2x6310 : Inherits AssignedUnitModel
             If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only on KO are the working and template folders closed here; any other
                 ' non-OK state goes straight on to restoring the application settings. If that
-                ' close itself fails, closeState is returned and the application settings are
-                ' not restored.
+                ' close itself fails, the application settings are restored and closeState is
+                ' returned.
                 If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                         Return closeState
                     End If

@@ -551,12 +551,13 @@ Friend Class AU2x6311
                     '--------------------------------------------------------
                     objReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        Call My.Component.TestComplete.RestoreParamApplication(Me.userParameters)
                         Tracehelp.FinTrace(Me.GetType.ToString(), methodName)
                         Return objReadyState
                     End If
                 End If
                 ' Application parameters are restored on every early exit from CommonTasks,
-                ' except when the close above fails.
+                ' as they are when the close above fails.
                 Call My.Component.TestComplete.RestoreParamApplication(Me.userParameters)
                 Tracehelp.FinTrace(Me.GetType.ToString(), methodName)
                 Return objReadyState

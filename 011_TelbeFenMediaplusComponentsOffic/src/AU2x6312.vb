@@ -360,6 +360,7 @@ Friend Class AU2x6312
                 If readyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim readyStateForClose As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If readyStateForClose.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(Me.userParameters)
                         Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
                         Return readyStateForClose
                     End If

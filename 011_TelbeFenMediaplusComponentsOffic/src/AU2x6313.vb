@@ -356,6 +356,7 @@ Friend Class AU2x6313
 					Dim tcr2 As Client.Plugin.Base.AssignedUnit.ReadyState
 					tcr2 = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)
 					If (tcr2.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
+						My.Component.TestComplete.RestoreParamApplication(userParameters)
 						Tools.Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
 						Return tcr2
 					End If

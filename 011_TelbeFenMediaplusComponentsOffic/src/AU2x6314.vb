@@ -461,13 +461,14 @@ Friend Class AU2x6314
             If Not IoRdyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' Files in the destination and template folders are closed only when
-                ' CommonTasks reports TestFailed. If that close fails, its state is returned
-                ' and application settings are not restored.
+                ' CommonTasks reports TestFailed. If that close fails, application settings are
+                ' restored and its state is returned.
                 If IoRdyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
 
                     Dim IoCloseState As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
 
                     If Not IoCloseState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return IoCloseState
                     End If

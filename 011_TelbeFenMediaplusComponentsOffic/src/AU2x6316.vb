@@ -408,6 +408,7 @@ Class AU2x6316
                     Dim returnTestComplete As AssignedUnit.ReadyState
                     returnTestComplete = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If returnTestComplete.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(userParameters)
                         FinTrace(Me.GetType.ToString, "TestComplete")
                         Return returnTestComplete
                     End If

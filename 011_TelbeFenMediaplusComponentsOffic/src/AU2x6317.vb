@@ -454,13 +454,14 @@ Friend Class AU2x6317
             Dim lioReturn As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Me.Resources)
             ' When the common tasks are not Ok, the presentation parameters are not restored
             ' and the working file is not closed. Only on Failed are the working and template
-            ' folders closed first. If that close also fails, its state is returned and the
-            ' application parameters stay unrestored.
+            ' folders closed first. If that close also fails, the application parameters are
+            ' restored and its state is returned.
             If lioReturn.ReadyState <> EnuReadyState.Ok Then
                 If lioReturn.ReadyState = EnuReadyState.None Then
                     'Fermeture des programmes n'étant pas gérés par une exception
                     Dim lioReturnTemplate As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If lioReturnTemplate.ReadyState <> EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(Me.userParameters)
                         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return lioReturnTemplate
                     End If

@@ -368,12 +368,13 @@ Friend Class AU2x6319
             If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On a failed common check, the files in the application folders are closed
                 ' only when the state asks for regularization. If that closing also fails, the
-                ' method returns before the user's application settings are restored.
+                ' user's application settings are restored and its state is returned.
                 ' Otherwise the settings are restored and the original failed state is
                 ' returned.
                 If objReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     objReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(Me.userParameters)
                         Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return objReadyState
                     End If

@@ -462,6 +462,7 @@ Friend Class AU2x6401
 					Dim vReturnCloseAllFiles As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
 					vReturnCloseAllFiles = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
 					If vReturnCloseAllFiles.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+						My.Component.TestComplete.RestoreParamApplication(userParameters)
 						Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
 						Return vReturnCloseAllFiles
 					End If

@@ -370,6 +370,7 @@ Friend Class AU2x6402
                 If (oReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None) Then
                     Dim oCloseReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
                     If (oCloseReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
+                        My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
                         Return oCloseReadyState
                     End If

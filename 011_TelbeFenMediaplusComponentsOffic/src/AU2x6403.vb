@@ -350,6 +350,7 @@ Friend Class AU2x6403 : Inherits AssignedUnitModel
                     Dim CloseFilesReadyState As Client.Plugin.Base.AssignedUnit.ReadyState
                     CloseFilesReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If CloseFilesReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(Me.userParameters)
                         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return CloseFilesReadyState
                     End If

@@ -307,6 +307,7 @@ Friend Class AU2x6404
                 If ready.ReadyState = a1.ReadyState.EnuReadyState.None Then
                     Dim isJalralorFilesClosed = comp.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Resources), Resources)
                     If isJalralorFilesClosed.ReadyState <> a1.ReadyState.EnuReadyState.Ok Then
+                        comp.TestComplete.RestoreParamApplication(userParameters)
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return isJalralorFilesClosed
                     End If

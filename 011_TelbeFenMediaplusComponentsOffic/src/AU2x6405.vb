@@ -429,6 +429,7 @@ Friend Class AU2x6405
                 If state.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim state2 As ReadyState = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If state2.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                        TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return state2
                     End If

@@ -305,6 +305,7 @@ Friend Class AU2x6406
                     Dim oRes2 As AssignedUnit.ReadyState
                     oRes2 = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If oRes2.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(Me.userParameters)
                         Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
                         Return oRes2
                     End If

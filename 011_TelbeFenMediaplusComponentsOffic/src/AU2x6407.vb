@@ -406,13 +406,14 @@ Friend Class AU2x6407
             oReadyState = My.Component.TestComplete.CommonTasks(Me.Resources)
             ' On a non-Ready start, an Information state leaves the files open and only restores
             ' application settings. Any other state closes every file in the working and template
-            ' folders first. If that close fails, its state is returned and the settings are not
-            ' restored.
+            ' folders first. If that close fails, the settings are restored and its state is
+            ' returned.
             If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 'Fermeture de la presenttaion en cas d'erreur
                 If oReadyState.ReadyState <> ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     Dim oReturnCloseFichier As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If oReturnCloseFichier.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(Me.userParameters)
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return oReturnCloseFichier
                     End If

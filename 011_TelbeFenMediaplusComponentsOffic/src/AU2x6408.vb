@@ -535,12 +535,13 @@ Friend Class AU2x6408
 
                 If oRs.ReadyState <> ReadyState.EnuReadyState.Ok Then
                     ' On Not_Ok, files in the working and template folders are closed before the
-                    ' application settings are restored. If that close fails, its state is
-                    ' returned and the settings are not restored. On this path the presentation
+                    ' application settings are restored. If that close fails, the settings are
+                    ' restored and its state is returned. On this path the presentation
                     ' settings are never restored.
                     If oRs.ReadyState = ReadyState.EnuReadyState.None Then
                         Dim orsChild = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)  ' Utilisation de Component.TestComplete(comme dans Word) pour corriger le bug #5757
                         If orsChild.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                            My.Component.TestComplete.RestoreParamApplication(Me.userParameters)
 #If TRACE Then
                             tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
 #End If

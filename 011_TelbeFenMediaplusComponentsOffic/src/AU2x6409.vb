@@ -433,6 +433,7 @@ Friend Class AU2x6409
                 If R.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim ReturnCode As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
                     If ReturnCode.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return ReturnCode
                     End If

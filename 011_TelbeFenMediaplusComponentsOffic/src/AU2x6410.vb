@@ -363,6 +363,7 @@ Friend Class AU2x6410
                 If oReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim oReadyState2 As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If oReadyState2.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Call Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete") : Return oReadyState2
                     End If
                 End If

@@ -358,6 +358,7 @@ Friend Class AU2x6411
                 If Result.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim Result2 As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If Result2.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return Result2
                     End If

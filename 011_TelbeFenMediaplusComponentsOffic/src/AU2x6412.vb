@@ -502,6 +502,7 @@ Class AU2x6412
                     objReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
 
                     If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(objUserParameters)
                         Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                         Return objReadyState
                     End If

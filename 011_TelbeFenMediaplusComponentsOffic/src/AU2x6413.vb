@@ -415,13 +415,15 @@ Friend Class AU2x6413
             'Menage commun
             state = My.Component.TestComplete.CommonTasks(Me.Resources)
             ' When the common cleanup fails with a warning, the files in the working and
-            ' template folders are closed first, and the method returns early if that close
-            ' fails. On any other failure the application settings are restored and the failed
-            ' state is returned. Presentation settings are not restored on this path.
+            ' template folders are closed first, and the method restores the application
+            ' settings and returns early if that close fails. On any other failure the
+            ' application settings are restored and the failed state is returned. Presentation
+            ' settings are not restored on this path.
             If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 If state.ReadyState = ReadyState.EnuReadyState.None Then
                     state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(Me.userParameters)
                         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return state
                     End If

@@ -26,13 +26,14 @@ Partial Friend Class AU2x6414
             Dim myReadyState As ReadyState = My.Component.TestComplete.CommonTasks(Me.Resources)
             ' When CommonTasks is not Ok, files are closed only on FatalError. Any other state
             ' restores the application settings and returns without closing anything. If closing
-            ' fails after a FatalError, that state is returned and the application settings are
-            ' not restored.
+            ' fails after a FatalError, the application settings are restored and that state is
+            ' returned.
             If myReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 If myReadyState.ReadyState = ReadyState.EnuReadyState.None Then
                     'Fermer le fichier créé dans le répertoire du media
                     Dim myCloseReadyState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If myCloseReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return myCloseReadyState
                     End If

@@ -344,6 +344,7 @@ Friend Class AU2x6415
                 If state.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim state2 As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
                     If state2.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(userParams)
                         Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return state2
                     End If

@@ -750,7 +750,7 @@ Class AU2x6416
 
 				' With ExitTestCompleteWithError the files in the component and template
 				' folders are deleted first. In every non-Ok case application settings are
-				' then restored before returning, unless that deletion itself fails.
+				' then restored before returning, also when that deletion itself fails.
 				If olNotClosedDialogBoxes.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
 
 					'----------------------------------------------------------------
@@ -759,6 +759,7 @@ Class AU2x6416
 					Dim Test As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(resources), Paths.TemplateFolder(resources), resources)
 					If Test.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
+						My.Component.TestComplete.RestoreParamApplication(userParameters)
 #Region "[Trace]"
 
 						Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")

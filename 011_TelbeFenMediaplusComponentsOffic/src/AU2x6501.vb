@@ -424,11 +424,12 @@ Friend Class AU2x6501
 				If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
 
 					' Only a CheckFails state closes the working-folder files here; if that
-					' close fails, the method returns at once and the application parameters
-					' are not restored.
+					' close fails, the application parameters are restored and the method returns
+					' at once.
 					Dim readyState2 As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
 
 					If readyState2.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+						My.Component.TestComplete.RestoreParamApplication(Me.userParameters)
 						Tracehelp.FinTrace(me.GetType().ToString(), "TestComplete")
 						Return readyState2
 					End If

@@ -743,7 +743,7 @@ Friend Class AU2x6503
 
                 ' A Not_Ready result from the common tasks still closes the files in the
                 ' working folders; any other non-Ready state skips that step. If closing
-                ' fails, its own state is returned and the user parameters are not restored.
+                ' fails, the user parameters are restored and its own state is returned.
                 If enuReadyStateEnuResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
 
                     ' Tests the result of the function and ends the process if false
@@ -752,6 +752,7 @@ Friend Class AU2x6503
                     ' Test if the process is finished with error
                     If (enuReadyStateEnuResult1.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 
+                        My.Component.TestComplete.RestoreParamApplication(userParameters)
                         ' Return readystare possible not join maximum the process of Test
                         ' Trace the end for the class
                         Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")

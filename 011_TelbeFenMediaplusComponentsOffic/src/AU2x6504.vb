@@ -374,11 +374,12 @@ Friend Class AU2x6504
             lorReadyState = My.Component.TestComplete.CommonTasks(Resources)
             If lorReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' A cancelled task still closes every file in the working and template folders
-                ' first. If that close fails, its state is returned and application parameters are
-                ' not restored.
+                ' first. If that close fails, application parameters are restored and its state is
+                ' returned.
                 If lorReadyState.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim loCloseReadyState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If loCloseReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return loCloseReadyState
                     End If

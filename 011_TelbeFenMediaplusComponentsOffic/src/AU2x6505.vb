@@ -428,6 +428,7 @@ Friend Class AU2x6505
                 If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim closeState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        Call My.Component.TestComplete.RestoreParamApplication(Me.userParameters)
                         Call Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
                         Return closeState
                     End If

@@ -383,6 +383,7 @@ Friend Class AU2x6506
                 If RtState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     RtState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If RtState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return RtState
                     End If

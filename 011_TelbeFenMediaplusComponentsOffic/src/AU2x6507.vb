@@ -357,6 +357,7 @@ Friend Class AU2x6507
                 If result.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.None Then ' il faut faire la procedure complete de resetTestComplete
                     Dim reset As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
                     If Not (reset.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
+                        My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tools.Tracehelp.finTrace(Me.GetType.ToString(), "TestComplete")
                         Return reset
                     End If

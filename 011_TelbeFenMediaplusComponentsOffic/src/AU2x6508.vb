@@ -428,6 +428,7 @@ Friend Class AU2x6508
                 If retour.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     retour = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If retour.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tools.Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
                         Return retour
                     End If

@@ -469,6 +469,7 @@ Friend Class AU2x6509
                     ' If closing fails, its own state is returned instead of the state from
                     ' CommonTasks.
                     If readyStateClose.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(Me.userParameters)
                         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return readyStateClose
                     End If

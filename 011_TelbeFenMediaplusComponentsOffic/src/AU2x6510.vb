@@ -384,10 +384,11 @@ Friend Class AU2x6510
 
                 If Result.ReadyState = ReadyState.EnuReadyState.None Then
 
-                    ' A non-Ready result here returns at once, before the application settings
+                    ' A non-Ready result here returns at once, after the application settings
                     ' are restored.
                     Result = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If Result.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(userParameters)
                         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return Result
                     End If

@@ -400,11 +400,12 @@ Friend Class AU2x6511
             If ios.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only ReadyKO triggers closing the files in the working folders. Any other
                 ' non-OK state goes straight to restoring the application settings. If that
-                ' closing fails, the method returns before the settings are restored.
+                ' closing fails, the settings are restored and the method returns its state.
                 If ios.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     ' On ferme les fichiers ouverts dans jalralor qui peuvent rester ouvert si l'utilisateur a refusé le filerecovery.
                     ios = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If ios.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(Me.userParameters)
                         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return ios
                     End If

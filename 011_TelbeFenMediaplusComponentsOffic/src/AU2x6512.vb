@@ -432,6 +432,7 @@ Friend Class AU2x6512
                 If tmpReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim tmpCloseState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If tmpCloseState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(Me.userParams)
                         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return tmpCloseState
                     End If

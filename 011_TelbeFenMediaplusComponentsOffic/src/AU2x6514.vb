@@ -330,6 +330,7 @@ Class AU2x6514 : Inherits AssignedUnitModel
                Dim rsClose As Base.AssignedUnit.ReadyState
                rsClose = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                If rsClose.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                  My.Component.TestComplete.RestoreParamApplication(savedUserParameters)
                   Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                   Return rsClose
                End If

@@ -450,6 +450,7 @@ Friend Class AU2x6515
                     Dim ReadyStateCatch As AssignedUnit.ReadyState
                     ReadyStateCatch = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If ReadyStateCatch.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(Me.userParameters)
                         Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return ReadyStateCatch
                     End If

@@ -495,6 +495,7 @@ Friend Class AU2x6517
                     'A dialog box has appeared and a closure was requested, we must therefore close all the opened files with a SaveChanges = No
                     Dim aReactionRestoreFiles As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If aReactionRestoreFiles.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(Me.userParameters)
                         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return aReactionRestoreFiles
                     End If

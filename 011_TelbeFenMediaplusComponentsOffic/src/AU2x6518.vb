@@ -572,6 +572,7 @@ Friend Class AU2x6518
 				If (readyState.ReadyState = ReadyState.EnuReadyState.None) Then
 					readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Resources), Paths.TemplateFolder(Resources), Resources)
 					If (readyState.ReadyState <> ReadyState.EnuReadyState.Ok) Then
+						My.Component.TestComplete.RestoreParamApplication(userParameters)
 						Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
 						Return readyState
 					End If

@@ -461,6 +461,7 @@ Friend Class AU2x6519
                 If enuReturn.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     enuReturn = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If enuReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return enuReturn
                     End If

@@ -612,6 +612,7 @@ Friend Class AU2x6520
 
                     If readyState.ReadyState <> 1 Then
 
+                        My.Component.TestComplete.RestoreParamApplication(userParameters)
                         'Trace du résultat et retour du statut
                         Tracehelp.FinTrace(Me.[GetType]().ToString(), "TestComplete")
 

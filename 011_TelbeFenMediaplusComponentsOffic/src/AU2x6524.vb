@@ -372,12 +372,13 @@ Friend Class AU2x6524
             etatReadyState = My.Component.TestComplete.CommonTasks(Resources)
             ' When the common tasks are not Ready, only application parameters are restored, not
             ' presentation parameters. A Warning first closes every file in the working and
-            ' template folders. If that close is not Ready, its state is returned and no
-            ' parameters are restored.
+            ' template folders. If that close is not Ready, the application parameters are
+            ' restored and its state is returned.
             If Not etatReadyState.ReadyState = enuReadyState.EnuReadyState.Ok Then
                 If etatReadyState.ReadyState = enuReadyState.EnuReadyState.None Then
                     Dim stateRS As enuReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If Not stateRS.ReadyState = enuReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return stateRS
                     End If

@@ -393,10 +393,11 @@ Friend Class AU2x6601
 
                    ''===PLAN B=====
                    If oReadyState.ReadyState = False Then
-                       ' If this folder cleanup is not Ready, its state is returned and
-                       ' application settings are not restored.
+                       ' If this folder cleanup is not Ready, application settings are restored and
+                       ' its state is returned.
                        Dim oReadyState2 As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                        If oReadyState2.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                           My.Component.TestComplete.RestoreParamApplication(userParameters)
                            Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                            Return oReadyState2
                        End If

@@ -313,13 +313,14 @@ Friend Class AU2x6604
                 'Si c'est une erreur sur les paramètres d'application, on essaie de fermer les fichiers d'JALRALOR
                 If readyState.ReadyState = Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     ' An ErrorParamApp state first tries to close the files in the working and
-                    ' template folders. If that also fails, its state is returned and
-                    ' application settings are not restored. Otherwise settings are restored
-                    ' and the original error state is still returned.
+                    ' template folders. If that also fails, application settings are restored and
+                    ' its state is returned. Otherwise settings are restored and the original error
+                    ' state is still returned.
                     Dim CloseFile As Plugin.Base.AssignedUnit.ReadyState
                     CloseFile = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
 
                     If CloseFile.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return CloseFile
                     End If

@@ -350,13 +350,14 @@ Friend Class AU2x6605
             pisRetour = My.Component.TestComplete.CommonTasks(Resources)
             If pisRetour.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' On None, the files in the working and template folders are closed first.
-                ' If that fails, its state is returned and the application settings are not
-                ' restored. Any other non-Ok state skips closing files but still restores the
+                ' If that fails, the application settings are restored and its state is
+                ' returned. Any other non-Ok state skips closing files but still restores the
                 ' application settings.
                 If pisRetour.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim lisRetourMessageBox As ReadyState
                     lisRetourMessageBox = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
                     If lisRetourMessageBox.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return lisRetourMessageBox
                     End If

@@ -371,6 +371,7 @@ Friend Class AU2x6606
                     'close opened document
                     Dim retourClose As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If (retourClose.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
+                        My.Component.TestComplete.RestoreParamApplication(Me.userParameters)
                         Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return retourClose
                     End If

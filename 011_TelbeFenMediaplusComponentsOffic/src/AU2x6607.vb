@@ -416,10 +416,11 @@ Friend Class AU2x6607
                 If readyState.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     ' When CommonTasks ends with failure, all files in the folders from
                     ' Paths(Resources) and Paths.TemplateFolder(Resources) are closed first.
-                    ' If that close fails, its state is returned and the application settings
-                    ' are not restored.
+                    ' If that close fails, the application settings are restored and its state
+                    ' is returned.
                     Dim readyState2 As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If readyState2.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.TestComplete.RestoreParamApplication(userParameters)
                         TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return readyState2
                     End If

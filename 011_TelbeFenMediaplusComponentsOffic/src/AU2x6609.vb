@@ -329,13 +329,13 @@ Friend Class AU2x6609
 			Dim missionReadiness = My.Component.TestComplete.CommonTasks(resources)
 			' A non-Ok state from CommonTasks skips the normal close sequence. Only Fail also
 			' closes the files in the exercise folders. Every non-Ok state still restores the
-			' application settings unless that close fails.
+			' application settings, also when that close fails.
 			If missionReadiness.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
 				If missionReadiness.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
 
 					Dim closeReadiness = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(resources), Paths.TemplateFolder(resources), resources)
-					If closeReadiness.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete") : Return closeReadiness
+					If closeReadiness.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then My.Component.TestComplete.RestoreParamApplication(userParameters) : Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete") : Return closeReadiness
 
 				End If
 

@@ -375,13 +375,14 @@ Friend Class AU2x6610
         Try
             ' On a state other than 1 the presentation settings are not restored and the working
             ' file is not closed. When the state is 0, every file in the working and template
-            ' folders is closed first. If that close fails, its state is returned and the
-            ' application settings stay unrestored.
+            ' folders is closed first. If that close fails, the application settings are
+            ' restored and its state is returned.
             Dim readystate As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Me.Resources)
             If (readystate.ReadyState <> 1) Then
                 If (readystate.ReadyState = 0) Then
                     Dim readyState2 As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If (readyState2.ReadyState <> 1) Then
+                        My.Component.TestComplete.RestoreParamApplication(Me.userParameters)
                         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return readyState2
                     End If

@@ -376,9 +376,9 @@ Friend Class AU2x6611
                     Dim loReadyState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     ' On verifie si l'etape est terminee
                     If loReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                        ' If closing fails on the Terminate path, this returns before
-                        ' RestoreParamApplication runs, so the saved application settings are
-                        ' not restored on that path.
+                        ' If closing fails on the Terminate path, the saved application settings
+                        ' are restored before this returns.
+                        My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return loReadyState
                     End If

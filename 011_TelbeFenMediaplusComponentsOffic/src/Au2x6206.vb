@@ -425,6 +425,7 @@ Friend Class AU2x6206
                    'fermeture de fichiers ouverts par l'utilisateur 
                    Dim newReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                    If newReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                       My.Component.TestComplete.RestoreParamApplication(userParameters)
                        Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                        Return newReadyState
                    End If

@@ -447,6 +447,7 @@ Friend Class AU2x6205
                     'Fermer le document source pour libérer le fichier 'response'
                     state = Office.V2013.Powerpoint.AssignedUnits.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        Office.V2013.Powerpoint.AssignedUnits.My.Component.TestComplete.RestoreParamApplication(savedParameters)
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return state
                     End If

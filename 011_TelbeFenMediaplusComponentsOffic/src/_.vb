@@ -369,10 +369,11 @@ AU2x6602 : Inherits AssignedUnitModel
                 If testCompleteState.ReadyState = AU.ReadyState.EnuReadyState.None Then
                     ' Only a Cancel state closes the files in the working folders. Any other
                     ' non-Ready state goes straight to restoring the application settings. If
-                    ' closing fails, the method returns before that restore.
+                    ' closing fails, the method returns after that restore.
                     testCompleteState =
                         My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.SourceFilePath, Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If testCompleteState.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then
+                        My.Component.TestComplete.RestoreParamApplication(Me.userParameters)
                         Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return testCompleteState
                     End If

@@ -8,6 +8,7 @@ Imports Ppt = Microsoft.Office.Interop.PowerPoint
 Public Class PowerPoint2013Tests
 
     Private Const RecentFolders As String = "Software\Microsoft\Office\15.0\PowerPoint\RecentFolderList"
+    Private Const Dictionaries As String = "Software\Microsoft\Shared Tools\Proofing Tools\1.0\Custom Dictionaries"
 
     ''' <summary>AU2x6117 asks the learner to run the slide show and show its third slide.</summary>
     Private Shared Sub StartSlideShowUnit(run As PowerPoint2013Run)
@@ -178,6 +179,28 @@ Public Class PowerPoint2013Tests
             run.Manager.TestCurrentAU()
             Assert.Contains("AU 2x6202 PreTest", run.Output.ToString().Substring(before))
             Assert.DoesNotContain("Apply the Facet theme", run.Output.ToString().Substring(before))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TestComplete_RemovesTheLearnersWordFromTheUsersDictionaryAndKeepsItsLines()
+        Using run As New PowerPoint2013Run()
+            Dim dictionary As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "Microsoft", "UProof", "CUSTOM.DIC")
+            Directory.CreateDirectory(Path.GetDirectoryName(dictionary))
+            File.WriteAllText(dictionary, "Alpha" & vbCrLf & "Sliide" & vbCrLf & "Beta" & vbCrLf, Text.Encoding.Unicode)
+            Using key As RegistryKey = Registry.CurrentUser.CreateSubKey(Dictionaries)
+                key.SetValue("1", "CUSTOM.DIC")
+            End Using
+            Try
+                run.WritePractice(5)
+                run.SetUnitStrings("AU2x6114", "Var_WrongWord1", "Sliide", "Var_WrongWord2", "Titel")
+                run.StartUnits("2x6114")
+                Assert.Contains("AU 2x6114 InitComplete: Ok", run.Output.ToString())
+                Assert.True(run.Manager.Quit())
+                Assert.Equal("Alpha" & vbCrLf & "Beta" & vbCrLf, File.ReadAllText(dictionary, Text.Encoding.Unicode))
+            Finally
+                Registry.CurrentUser.DeleteSubKeyTree(Dictionaries)
+            End Try
         End Using
     End Sub
 

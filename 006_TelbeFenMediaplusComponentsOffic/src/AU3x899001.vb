@@ -71,7 +71,7 @@ Friend Class AU3x899001
 
             'Vérification de l'existence des fichiers sources MES
             udeReadyState = My.Component.PreInit.IsHtmlFileExist(otrcCommon.CombineUrl(Me.Paths.BaseAnimatedAusUri, _
-                            {Me.Resources.GetStringValue("Var_MES_Reference"), Me.Resources.GetStringValue("HtmlContainer_FileName_MES")}), Me.Resources)
+                            {Me.Resources.GetStringValue("Var_MES_Reference"), Me.Resources.GetBaseStringValue("HtmlContainer_FileName_MES")}), Me.Resources)
             ' When the source files are missing, the unfinished state is returned as is. The
             ' HTML container is not opened and the base PreInit is not called.
             If Not udeReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then

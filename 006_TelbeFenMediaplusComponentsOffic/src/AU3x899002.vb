@@ -100,7 +100,7 @@ Friend Class AU3x899002
 
             poRs = My.Component.PreInit.IsHtmlFileExist(poToolbox.CombineUrl(Me.Paths.BaseAnimatedAusUri, _
                                                                New String() {Me.Resources.GetStringValue("Var_MES_Reference"), _
-                                                               Me.Resources.GetStringValue("HtmlContainer_FileName_MES")}), Me.Resources)
+                                                               Me.Resources.GetBaseStringValue("HtmlContainer_FileName_MES")}), Me.Resources)
 
             ' A state other than Ok is returned as is. The HTML container is then never
             ' initialized and MyBase.PreInit is not called.
@@ -173,9 +173,8 @@ Friend Class AU3x899002
             Client.Plugin.Base.Component.FileSystem.ExtractFile(Path.Combine(poCopySourceToDestination.SourceFolder, Me.Resources.GetStringValue("File_SourceName_1")), _
                                              poCopySourceToDestination.DestinationFolder, True)
 
-            ' PreInit checked this file using GetStringValue, while this uses
-            ' GetBaseStringValue for the same key. Both must resolve to the same file name, or
-            ' the viewer points at a file that was never checked.
+            ' PreInit checked this file under the same GetBaseStringValue key, so the viewer
+            ' points at the file that was checked.
             My.Component.ApplicationManager.HtmlContainer.SetContentPath(poToolbox.CombineUrl(Me.Paths.BaseAnimatedAusUri, _
                                                New String() {Me.Resources.GetStringValue("Var_MES_Reference"), _
                                                Me.Resources.GetBaseStringValue("HtmlContainer_FileName_MES")}))

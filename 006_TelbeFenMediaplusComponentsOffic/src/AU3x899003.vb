@@ -127,7 +127,7 @@ Friend Class AU3x899003
 		Try
 			' Any state other than Ok is returned as is. In that case the HTML container is
 			' not initialised and MyBase.PreInit is not called.
-			liResult = My.Component.PreInit.IsHtmlFileExist(loCommonEo.CombineUrl(Paths.BaseAnimatedAusUri, {Resources.GetStringValue("Var_MES_Reference"), Resources.GetStringValue("HtmlContainer_FileName_MES")}), Resources)
+			liResult = My.Component.PreInit.IsHtmlFileExist(loCommonEo.CombineUrl(Paths.BaseAnimatedAusUri, {Resources.GetStringValue("Var_MES_Reference"), Resources.GetBaseStringValue("HtmlContainer_FileName_MES")}), Resources)
 			If (liResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 				TraceHelp.FinTrace(MyBase.GetType().ToString(), "PreInit")
 
@@ -192,8 +192,7 @@ Friend Class AU3x899003
 			FileSystem.ExtractFile(Path.Combine(loFoldersInfosEo.SourceFolder, Resources.GetStringValue("File_SourceName_1")), loFoldersInfosEo.DestinationFolder, True)
 
 			' Built from the same parts as the existence check in PreInit: base URI,
-			' Var_MES_Reference, then the page name. The page shown is the one checked only
-			' while both resource lookups return the same page name.
+			' Var_MES_Reference, then the page name, so the page shown is the one checked.
 			My.Component.ApplicationManager.HtmlContainer.SetContentPath(loCommonEo.CombineUrl(Paths.BaseAnimatedAusUri, {Resources.GetStringValue("Var_MES_Reference"), Resources.GetBaseStringValue("HtmlContainer_FileName_MES")}))
 		Catch loEx As WindowsApplicationException
 			TraceHelp.FinTrace(MyBase.GetType().ToString(), "Init")

@@ -75,7 +75,7 @@ Friend Class AU3x899004
 
         Try
             Dim loReadyState = My.Component.PreInit.IsHtmlFileExist(lComon.CombineUrl(Paths.BaseAnimatedAusUri,
-                                           {Resources.GetStringValue("Var_MES_Reference"), Resources.GetStringValue("HtmlContainer_FileName_MES")}), Resources)
+                                           {Resources.GetStringValue("Var_MES_Reference"), Resources.GetBaseStringValue("HtmlContainer_FileName_MES")}), Resources)
             ' A non-Ok state from the file check is returned unchanged, and the HTML container
             ' is not initialised in that case.
             If Not loReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then

@@ -67,7 +67,7 @@ Friend Class AU3x899005
 		Try
 
 			'recuperer l'url de l'index.htm et initialiser le conteneur html
-			Dim tioReadyState As ReadyState = My.Component.PreInit.IsHtmlFileExist(tioTools.CombineUrl(Paths.BaseAnimatedAusUri, Resources.GetStringValue("Var_MES_Reference"), Resources.GetStringValue("HtmlContainer_FileName_MES")), Resources)
+			Dim tioReadyState As ReadyState = My.Component.PreInit.IsHtmlFileExist(tioTools.CombineUrl(Paths.BaseAnimatedAusUri, Resources.GetStringValue("Var_MES_Reference"), Resources.GetBaseStringValue("HtmlContainer_FileName_MES")), Resources)
 			' A non-Ok state is returned as is, so InitHtmlContainer and MyBase.PreInit are
 			' skipped.
 			If tioReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then

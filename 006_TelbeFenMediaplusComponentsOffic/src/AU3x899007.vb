@@ -80,7 +80,7 @@ Friend Class AU3x899007
     Try
       ' The URL is built from the MES reference folder and the container file name. Init points
       ' the container at a URL built from the same reference.
-      outReadyState = My.Component.PreInit.IsHtmlFileExist(locCommon.CombineUrl(Me.Paths.BaseAnimatedAusUri, {Me.Resources.GetStringValue("Var_MES_Reference"), Me.Resources.GetStringValue("HtmlContainer_FileName_MES")}), Me.Resources)
+      outReadyState = My.Component.PreInit.IsHtmlFileExist(locCommon.CombineUrl(Me.Paths.BaseAnimatedAusUri, {Me.Resources.GetStringValue("Var_MES_Reference"), Me.Resources.GetBaseStringValue("HtmlContainer_FileName_MES")}), Me.Resources)
 
       ' When the state is not Ok, the method returns early. The HTML container is then not
       ' created and MyBase.PreInit is not called.

@@ -87,7 +87,7 @@ Friend Class AU3x899008
         Try
             oReadyState = My.Component.PreInit.IsHtmlFileExist(oCommon.CombineUrl(Me.Paths.BaseAnimatedAusUri, _
                                                                                   Me.Resources.GetStringValue("Var_MES_Reference"), _
-                                                                                  Me.Resources.GetStringValue("HtmlContainer_FileName_MES")), Me.Resources)
+                                                                                  Me.Resources.GetBaseStringValue("HtmlContainer_FileName_MES")), Me.Resources)
             ' Any state other than Completing is handed back unchanged, so the viewer is not
             ' opened and MyBase.PreInit is not called.
             If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then

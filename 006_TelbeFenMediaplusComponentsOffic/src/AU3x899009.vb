@@ -69,7 +69,7 @@ Friend Class AU3x899009
             '----- Verification de l'existence du fichier SCO.Html
             lioReadyState = My.Component.PreInit.IsHtmlFileExist( _
                     loTools.CombineUrl(Paths.BaseAnimatedAusUri, Resources.GetStringValue("Var_MES_Reference"), _
-                    Resources.GetStringValue("HtmlContainer_FileName_MES")), Resources)
+                    Resources.GetBaseStringValue("HtmlContainer_FileName_MES")), Resources)
 
             ' When the exercise page is missing, the non-ready state goes back to the caller
             ' unchanged. The HTML container is not reset and the base PreInit is not run.

@@ -72,7 +72,7 @@ Class AU3x899010
         Try
             Dim loReturnState As ReadyState
             'Verifie si le fichier de reference est present si absence on recommance l'extraction 
-            loReturnState = My.Component.PreInit.IsHtmlFileExist(loCom.CombineUrl(Paths.BaseAnimatedAusUri, New String() {Resources.GetStringValue("Var_MES_Reference"), Resources.GetStringValue("HtmlContainer_FileName_MES")}), Resources)
+            loReturnState = My.Component.PreInit.IsHtmlFileExist(loCom.CombineUrl(Paths.BaseAnimatedAusUri, New String() {Resources.GetStringValue("Var_MES_Reference"), Resources.GetBaseStringValue("HtmlContainer_FileName_MES")}), Resources)
             ' A non-Ok state is returned unchanged, before the HTML container is created and
             ' without running MyBase.PreInit.
             If loReturnState.ReadyState <> ReadyState.EnuReadyState.Ok Then

@@ -70,7 +70,7 @@ Friend Class AU3x899011
 
         Try
             'Vérifs HTML
-            locFileInfos = My.Component.PreInit.IsHtmlFileExist(locCommon.CombineUrl(Me.Paths.BaseAnimatedAusUri, Me.Resources.GetStringValue("Var_MES_Reference"), Me.Resources.GetStringValue("HtmlContainer_FileName_MES")), Me.Resources)
+            locFileInfos = My.Component.PreInit.IsHtmlFileExist(locCommon.CombineUrl(Me.Paths.BaseAnimatedAusUri, Me.Resources.GetStringValue("Var_MES_Reference"), Me.Resources.GetBaseStringValue("HtmlContainer_FileName_MES")), Me.Resources)
             ' A not-OK file check is handed back as is. InitHtmlContainer and MyBase.PreInit
             ' are not reached.
             If Not locFileInfos.ReadyState = ReadyState.EnuReadyState.Ok Then

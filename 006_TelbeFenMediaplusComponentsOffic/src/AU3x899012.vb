@@ -58,7 +58,7 @@ Friend Class AU3x899012
 			oReadyState = My.Component.PreInit.IsHtmlFileExist(oObjCommon.CombineUrl(
 					Paths.BaseAnimatedAusUri, _
 					Resources.GetStringValue("Var_MES_Reference"), _
-					Resources.GetStringValue("HtmlContainer_FileName_MES")), _
+					Resources.GetBaseStringValue("HtmlContainer_FileName_MES")), _
 					Resources)
 			If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")

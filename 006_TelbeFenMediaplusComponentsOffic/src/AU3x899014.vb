@@ -58,7 +58,7 @@ Friend Class AU3x899014
 
             ' If the HTML container file check is not Ok, its state is returned at once.
             ' InitHtmlContainer and base PreInit then never run.
-            oReadyState = My.Component.PreInit.IsHtmlFileExist(ooCommon.CombineUrl(Paths.BaseAnimatedAusUri, Resources.GetStringValue("Var_MES_Reference"), Resources.GetStringValue("HtmlContainer_FileName_MES")), Resources)
+            oReadyState = My.Component.PreInit.IsHtmlFileExist(ooCommon.CombineUrl(Paths.BaseAnimatedAusUri, Resources.GetStringValue("Var_MES_Reference"), Resources.GetBaseStringValue("HtmlContainer_FileName_MES")), Resources)
             If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return oReadyState

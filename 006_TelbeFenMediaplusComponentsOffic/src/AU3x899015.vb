@@ -91,7 +91,7 @@ Friend Class AU3x899015
         TraceHelp.DebutTrace(Me.[GetType]().ToString(), "PreInit")
         Try
             ' Valid html source file exist
-            Dim oReady As ReadyState = My.Component.PreInit.IsHtmlFileExist(oCom.CombineUrl(Paths.BaseAnimatedAusUri, {Me.Resources.GetStringValue("Var_MES_Reference"), Me.Resources.GetStringValue("HtmlContainer_FileName_MES")}), Me.Resources)
+            Dim oReady As ReadyState = My.Component.PreInit.IsHtmlFileExist(oCom.CombineUrl(Paths.BaseAnimatedAusUri, {Me.Resources.GetStringValue("Var_MES_Reference"), Me.Resources.GetBaseStringValue("HtmlContainer_FileName_MES")}), Me.Resources)
             ' When the HTML file is missing or not ready, that state is returned as is. The
             ' container is not initialised and the base PreInit is skipped.
             If oReady.ReadyState <> ReadyState.EnuReadyState.Ok Then

@@ -94,7 +94,7 @@ Friend Class AU3x699016
         TraceHelp.DebutTrace(Me.GetType.ToString, "PreInit")
         Try
             ' On vérifie que le fichier HTML de l'exercice existe
-            Dim lsUri As String = oiCommon.CombineUrl(Paths.BaseAnimatedAusUri, Resources.GetStringValue("Var_MES_Reference"), Resources.GetStringValue("HtmlContainer_FileName_MES"))
+            Dim lsUri As String = oiCommon.CombineUrl(Paths.BaseAnimatedAusUri, Resources.GetStringValue("Var_MES_Reference"), Resources.GetBaseStringValue("HtmlContainer_FileName_MES"))
             ' Any state other than NoActionCompleted, for example when the exercise HTML file is
             ' missing, is returned as it stands. In that case the HTML container is never
             ' initialised.

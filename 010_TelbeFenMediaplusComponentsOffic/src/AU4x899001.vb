@@ -74,7 +74,7 @@ Friend Class AU4x899001
 
             ' PreInit stops here and hands back the state whenever the animation page is not
             ' found, so the HTML container is created only when the page exists.
-            loReadyState = My.Component.PreInit.IsHtmlFileExist(loCommon.CombineUrl(Me.Paths.BaseAnimatedAusUri, Me.Resources.GetStringValue("Var_MES_Reference"), Me.Resources.GetStringValue("HtmlContainer_FileName_MES")), Me.Resources)
+            loReadyState = My.Component.PreInit.IsHtmlFileExist(loCommon.CombineUrl(Me.Paths.BaseAnimatedAusUri, Me.Resources.GetStringValue("Var_MES_Reference"), Me.Resources.GetBaseStringValue("HtmlContainer_FileName_MES")), Me.Resources)
             If loReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return loReadyState
             Else

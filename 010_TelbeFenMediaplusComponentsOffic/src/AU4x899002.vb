@@ -109,7 +109,7 @@ Friend Class AU4x899002
             'Lancement de la première phase de PreInit
             Dim pBack As AssignedUnit.ReadyState = My.Component.PreInit.IsHtmlFileExist(objCommon.CombineUrl(Me.Paths.BaseAnimatedAusUri, _
                                                                                                                                 Me.Resources.GetStringValue("Var_MES_Reference"), _
-                                                                                                                                Me.Resources.GetStringValue("HtmlContainer_FileName_MES")), _
+                                                                                                                                Me.Resources.GetBaseStringValue("HtmlContainer_FileName_MES")), _
                                                                                                                                 Me.Resources)
             ' Any state other than Ok from the existence check is returned as is. The HTML
             ' container is then not initialised and the base PreInit does not run.

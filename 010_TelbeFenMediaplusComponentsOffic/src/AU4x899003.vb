@@ -67,7 +67,7 @@ Friend Class AU4x899003
 
             IAResult = My.Component.PreInit.IsHtmlFileExist( _
                         strCommonTools.CombineUrl(Paths.BaseAnimatedAusUri, _
-                        New String() {Me.Resources.GetStringValue("Var_MES_Reference"), Me.Resources.GetStringValue("HtmlContainer_FileName_MES")}), _
+                        New String() {Me.Resources.GetStringValue("Var_MES_Reference"), Me.Resources.GetBaseStringValue("HtmlContainer_FileName_MES")}), _
                         Me.Resources)
 
             ' On a non-Ok state the check result goes straight back to the caller, so the

@@ -72,7 +72,7 @@ Friend Class AU4x899004
             '-------------------------------------------
             Dim strAnimatedAuDirectory As String = oCommon.CombineUrl(Paths.BaseAnimatedAusUri, _
                                                                       New String() {Resources.GetStringValue("Var_MES_Reference"), _
-                                                                                    Resources.GetStringValue("HtmlContainer_FileName_MES")})
+                                                                                    Resources.GetBaseStringValue("HtmlContainer_FileName_MES")})
 
             ' When the page is missing, this returns the non-ready state before
             ' InitHtmlContainer runs, so no container is opened for a step that cannot be

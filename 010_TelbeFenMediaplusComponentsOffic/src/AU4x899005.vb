@@ -63,7 +63,7 @@ Friend Class AU4x899005
 
 		Try
 			' Vérifier la présence du fichier .html
-			l_epsReturnValue = My.Component.PreInit.IsHtmlFileExist(l_oCommon.CombineUrl(Paths.BaseAnimatedAusUri, New String() {Resources.GetStringValue("Var_MES_Reference"), Resources.GetStringValue("HtmlContainer_FileName_MES")}), Resources)
+			l_epsReturnValue = My.Component.PreInit.IsHtmlFileExist(l_oCommon.CombineUrl(Paths.BaseAnimatedAusUri, New String() {Resources.GetStringValue("Var_MES_Reference"), Resources.GetBaseStringValue("HtmlContainer_FileName_MES")}), Resources)
 			' If the HTML file check is not Ok, that state is returned as is, the container is
 			' not initialised and the base PreInit is not called.
 			If l_epsReturnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then

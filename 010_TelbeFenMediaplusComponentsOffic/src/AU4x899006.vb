@@ -67,7 +67,7 @@ Friend Class AU4x899006
     Try
 
       ' Check If the Html file exist
-      Dim ReadyReturnState = My.Component.PreInit.IsHtmlFileExist(objCommon.CombineUrl(Paths.BaseAnimatedAusUri, Resources.GetStringValue("Var_MES_Reference"), Resources.GetStringValue("HtmlContainer_FileName_MES")), Resources)
+      Dim ReadyReturnState = My.Component.PreInit.IsHtmlFileExist(objCommon.CombineUrl(Paths.BaseAnimatedAusUri, Resources.GetStringValue("Var_MES_Reference"), Resources.GetBaseStringValue("HtmlContainer_FileName_MES")), Resources)
 
       ' If it is not, then we return the ReadyReturnState variable
       If ReadyReturnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return ReadyReturnState

@@ -77,7 +77,7 @@ Friend Class AU4x899007
 
 		Try
 
-               enuResult = My.Component.PreInit.IsHtmlFileExist(ioComm.CombineUrl(Paths.BaseAnimatedAusUri, Resources.GetStringValue("Var_MES_Reference"), Resources.GetStringValue("HtmlContainer_FileName_MES")), Resources)
+               enuResult = My.Component.PreInit.IsHtmlFileExist(ioComm.CombineUrl(Paths.BaseAnimatedAusUri, Resources.GetStringValue("Var_MES_Reference"), Resources.GetBaseStringValue("HtmlContainer_FileName_MES")), Resources)
 
                ' Any state other than AutoAdvance is handed back unchanged. The HTML container is
                ' then not set up and the base PreInit is not called.

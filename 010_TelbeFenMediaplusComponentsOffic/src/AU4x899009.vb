@@ -78,7 +78,7 @@ Friend Class AU4x899009
         Try
 
             ' checking for Html Exist
-            Dim iodHtmlState = My.Component.PreInit.IsHtmlFileExist(iocCommon.CombineUrl(Paths.BaseAnimatedAusUri, {(Resources.GetStringValue("Var_MES_Reference")), Resources.GetStringValue("HtmlContainer_FileName_MES")}), Resources)
+            Dim iodHtmlState = My.Component.PreInit.IsHtmlFileExist(iocCommon.CombineUrl(Paths.BaseAnimatedAusUri, {(Resources.GetStringValue("Var_MES_Reference")), Resources.GetBaseStringValue("HtmlContainer_FileName_MES")}), Resources)
 
             ' When the page is not Ready, its state is returned as is, so InitHtmlContainer and
             ' the base PreInit do not run; the Finally block still runs.

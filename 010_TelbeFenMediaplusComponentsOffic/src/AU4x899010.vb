@@ -62,7 +62,7 @@ Friend Class AU4x899010
             ' window is opened.
             lReadyState = My.Component.PreInit.IsHtmlFileExist(ltools.CombineUrl(Paths.BaseAnimatedAusUri, _
                                                Resources.GetStringValue("Var_MES_Reference"), _
-                                               Resources.GetStringValue("HtmlContainer_FileName_MES")), Resources)
+                                               Resources.GetBaseStringValue("HtmlContainer_FileName_MES")), Resources)
             ' A non-Ok state is returned as it is. The container is not initialised and
             ' MyBase.PreInit is not called.
             If lReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then

@@ -51,7 +51,7 @@ Friend Class AU4x899011
             ' Var_MES_Reference / HtmlContainer_FileName_MES.
             oReadyState = My.Component.PreInit.IsHtmlFileExist(objCommon.CombineUrl(Paths.BaseAnimatedAusUri, _
                 Resources.GetStringValue("Var_MES_Reference"), _
-                Resources.GetStringValue("HtmlContainer_FileName_MES")), Resources)
+                Resources.GetBaseStringValue("HtmlContainer_FileName_MES")), Resources)
 
             ' Any result other than Success goes back to the caller as it is. The HTML container
             ' is then not initialised and MyBase.PreInit is not called.

@@ -79,7 +79,7 @@ Friend Class AU4x899012
         TraceHelp.DebutTrace(Me.GetType.ToString, "PreInit")
         Try
             'Test si le fichier html existe
-            Dim state As AssignedUnit.ReadyState = My.Component.PreInit.IsHtmlFileExist(AUFunctions.CombineUrl(Paths.BaseAnimatedAusUri, Resources.GetStringValue("Var_MES_Reference"), Resources.GetStringValue("HtmlContainer_FileName_MES")), Resources)
+            Dim state As AssignedUnit.ReadyState = My.Component.PreInit.IsHtmlFileExist(AUFunctions.CombineUrl(Paths.BaseAnimatedAusUri, Resources.GetStringValue("Var_MES_Reference"), Resources.GetBaseStringValue("HtmlContainer_FileName_MES")), Resources)
 
             ' Return early when the page is not ready, so the HTML container is never initialised
             ' for a missing page.

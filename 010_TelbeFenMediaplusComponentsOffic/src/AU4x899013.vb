@@ -59,7 +59,7 @@ Friend Class AU4x899013 : Inherits AssignedUnitModel
         Tools.TraceHelp.DebutTrace(MyBase.GetType.ToString, "PreInit")
         Try
             Dim resultat As Plugin.Base.AssignedUnit.ReadyState
-            resultat = My.Component.PreInit.IsHtmlFileExist(toCommon.CombineUrl(Paths.BaseAnimatedAusUri, New String() {Me.Resources.GetStringValue("Var_MES_Reference"), Me.Resources.GetStringValue("HtmlContainer_FileName_MES")}), Me.Resources)
+            resultat = My.Component.PreInit.IsHtmlFileExist(toCommon.CombineUrl(Paths.BaseAnimatedAusUri, New String() {Me.Resources.GetStringValue("Var_MES_Reference"), Me.Resources.GetBaseStringValue("HtmlContainer_FileName_MES")}), Me.Resources)
             ' Any state other than Ok from the file check is returned as is. The HTML
             ' container is then not created and MyBase.PreInit is not called.
             If resultat.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return resultat

@@ -71,7 +71,7 @@ Friend Class AU4x899014
 
         Try
 
-            cpcReadyState = My.Component.PreInit.IsHtmlFileExist(cpcCommon.CombineUrl(Paths.BaseAnimatedAusUri, New String() {Resources.GetStringValue("Var_MES_Reference"), Resources.GetStringValue("HtmlContainer_FileName_MES")}), Resources)
+            cpcReadyState = My.Component.PreInit.IsHtmlFileExist(cpcCommon.CombineUrl(Paths.BaseAnimatedAusUri, New String() {Resources.GetStringValue("Var_MES_Reference"), Resources.GetBaseStringValue("HtmlContainer_FileName_MES")}), Resources)
             ' Any state other than Ok goes back to the caller as it is, so the HTML container is
             ' not initialised and the base PreInit is not called.
             If cpcReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then

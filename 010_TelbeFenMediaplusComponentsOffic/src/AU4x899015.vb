@@ -81,7 +81,7 @@ Friend Class AU4x899015
         Try
             ' The page URL joins the base animated URI, the reference folder and the page file
             ' name. Init later points the container at a URL built the same way.
-            CurrentReadyState = My.Component.PreInit.IsHtmlFileExist(tlsCommon.CombineUrl(Me.Paths.BaseAnimatedAusUri, Me.Resources.GetStringValue("Var_MES_Reference"), Me.Resources.GetStringValue("HtmlContainer_FileName_MES")), Me.Resources)
+            CurrentReadyState = My.Component.PreInit.IsHtmlFileExist(tlsCommon.CombineUrl(Me.Paths.BaseAnimatedAusUri, Me.Resources.GetStringValue("Var_MES_Reference"), Me.Resources.GetBaseStringValue("HtmlContainer_FileName_MES")), Me.Resources)
             ' Any state other than Ok is handed back as is, so the HTML container is never mounted
             ' for a missing page.
             If CurrentReadyState.ReadyState <> ReadyState.enuReadyState.Ok Then

@@ -61,7 +61,7 @@ Friend Class AU4x899016
             '-----------------------------------------------------------------------------------------------------------------
             roResult = My.Component.PreInit.IsHtmlFileExist(cls_Tool.CombineUrl(Paths.BaseAnimatedAusUri, _
                New String() {Resources.GetStringValue("Var_MES_Reference"), _
-            Resources.GetStringValue("HtmlContainer_FileName_MES")}), Me.Resources)
+            Resources.GetBaseStringValue("HtmlContainer_FileName_MES")}), Me.Resources)
 
             '''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
             'If you want to add more preInit controles, do not forget to check the result!!!

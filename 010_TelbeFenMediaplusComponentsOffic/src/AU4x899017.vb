@@ -60,7 +60,7 @@ Friend Class AU4x899017
 
             ' PreInit checks that the container page exists at BaseAnimatedAusUri /
             ' Var_MES_Reference / HtmlContainer_FileName_MES before anything is opened.
-            oState = My.Component.PreInit.IsHtmlFileExist(oComOperations.CombineUrl(Me.Paths.BaseAnimatedAusUri, Resources.GetStringValue("Var_MES_Reference"), Resources.GetStringValue("HtmlContainer_FileName_MES")), Resources)
+            oState = My.Component.PreInit.IsHtmlFileExist(oComOperations.CombineUrl(Me.Paths.BaseAnimatedAusUri, Resources.GetStringValue("Var_MES_Reference"), Resources.GetBaseStringValue("HtmlContainer_FileName_MES")), Resources)
 
             ' On a non-Ok state the method returns early, so the container is not initialised
             ' and MyBase.PreInit is not called.

@@ -61,7 +61,7 @@ Friend Class AU4x899018
         Try
             ' A non-success state is returned as it is, so the container is never initialised
             ' and the base PreInit is not reached.
-            lRet = My.Component.PreInit.IsHtmlFileExist(par_Common.CombineUrl(Paths.BaseAnimatedAusUri, Resources.GetStringValue("Var_MES_Reference"), Resources.GetStringValue("HtmlContainer_FileName_MES")), Resources)
+            lRet = My.Component.PreInit.IsHtmlFileExist(par_Common.CombineUrl(Paths.BaseAnimatedAusUri, Resources.GetStringValue("Var_MES_Reference"), Resources.GetBaseStringValue("HtmlContainer_FileName_MES")), Resources)
 
             If (lRet.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 ' ' retourner lret

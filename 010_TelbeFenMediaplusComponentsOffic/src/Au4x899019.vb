@@ -80,7 +80,7 @@ Friend Class AU4x899019
 
         Try
             'Contrôle HtmlFile
-            Dim ortsState As Base.AssignedUnit.ReadyState = My.Component.PreInit.IsHtmlFileExist(otmpTools.CombineUrl(Me.Paths.BaseAnimatedAusUri, New String() {Me.Resources.GetStringValue("Var_MES_Reference"), Me.Resources.GetStringValue("HtmlContainer_FileName_MES")}), Me.Resources)
+            Dim ortsState As Base.AssignedUnit.ReadyState = My.Component.PreInit.IsHtmlFileExist(otmpTools.CombineUrl(Me.Paths.BaseAnimatedAusUri, New String() {Me.Resources.GetStringValue("Var_MES_Reference"), Me.Resources.GetBaseStringValue("HtmlContainer_FileName_MES")}), Me.Resources)
 
             ' A failed page check is returned as is. Container setup and the base PreInit are
             ' then skipped.

@@ -218,8 +218,8 @@ Friend Class AU4x899001
             'Tracer la réponse de l'utilisateur suite au test
             Dim lbNoCheck As Boolean
 
-            ' The flag is read on every run but only decides between the two failure messages.
-            lbNoCheck = CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "NoCheck"))
+            ' The flag is read only on failure, where it decides between the two failure messages.
+            lbNoCheck = (result.Score <> 100) AndAlso CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "NoCheck"))
 
             'Si application globale
             If result.Score = 100 Then

@@ -321,7 +321,7 @@ Friend Class AU4x899002
             result.Score = If(CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "Bravo")), 100, 0)
 
             'Cochage des éléments checkbox accepté par AP
-            Dim blnNoCheck As Boolean = CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "NoCheck"))
+            Dim blnNoCheck As Boolean = (result.Score <> 100) AndAlso CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "NoCheck"))
             Dim strTmp As String
             ' This branch tests the exact value set above, so changing the two score values
             ' means changing this test too.

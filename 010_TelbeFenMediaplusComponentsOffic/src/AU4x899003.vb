@@ -208,7 +208,7 @@ Friend Class AU4x899003
             result.Score = If(CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "Bravo")), 100, 0)
             ' NoCheck is only used on a failed answer, where it chooses between response A and
             ' response B.
-            Dim blnNoCheck As Boolean = CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "NoCheck"))
+            Dim blnNoCheck As Boolean = (result.Score <> 100) AndAlso CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "NoCheck"))
 
             Dim strItemsChecked As String
 

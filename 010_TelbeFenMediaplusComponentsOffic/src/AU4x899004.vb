@@ -245,8 +245,8 @@ Friend Class AU4x899004
             ' exception, which leaves with the Test error number.
             result.Score = If(CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "Bravo")), 100, 0)
 
-            ' NoCheck is read on every run but only affects the failure message.
-            Dim blnNoCheck As Boolean = CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "NoCheck"))
+            ' NoCheck is read only when the score is not 100: it only affects the failure message.
+            Dim blnNoCheck As Boolean = (result.Score <> 100) AndAlso CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "NoCheck"))
             Dim strMsg As String
 
             If result.Score = 100 Then

@@ -193,7 +193,7 @@ Friend Class AU4x899005
 			' Le score est récupéré de la variable Bravo
 			result.Score = (If(CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "Bravo")), 100, 0))
 
-			Dim l_blnNoCheck As Boolean = CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "NoCheck"))
+			Dim l_blnNoCheck As Boolean = (result.Score <> 100) AndAlso CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "NoCheck"))
 
 			Dim l_strUcc As String
 
@@ -203,7 +203,7 @@ Friend Class AU4x899005
 				result.Message = My.Component.Test.CreateMESItems(Resources.GetBaseStringValue("Html_WellDone_MES"), l_strUcc)
 			Else
 				l_strUcc = My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "ItemsNotChecked").ToString
-				' NoCheck is read for every attempt but only matters on failure: True selects
+				' NoCheck is read only on failure, the only case where it matters: True selects
 				' response A, False selects response B.
 				If l_blnNoCheck Then
 					result.Message = My.Component.Test.CreateMESItems(Resources.GetBaseStringValue("Html_Response_A_MES"), My.Component.Test.HtmlEncode(l_strUcc))

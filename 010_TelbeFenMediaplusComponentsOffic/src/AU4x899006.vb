@@ -200,8 +200,8 @@ Friend Class AU4x899006
         result.Score = 0
       End If
 
-      ' NoCheck is read on every run but only picks the feedback text when the answer fails.
-      Dim blnNoCheck As Boolean = CBool(ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "NoCheck"))
+      ' NoCheck is read only when the answer fails, where it picks the feedback text.
+      Dim blnNoCheck As Boolean = (result.Score <> 100) AndAlso CBool(ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "NoCheck"))
 
       'Get instructions status
       Dim strItemChecked As String

@@ -254,9 +254,9 @@ Friend Class AU4x899007
                result.Score = If(CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "Bravo")), 100, 0)
 
                Dim bNoCheck As Boolean
-               ' Read on every run but used only when the score is 0, to choose between message A
+               ' Read and used only when the score is not 100, to choose between message A
                ' and message B.
-               bNoCheck = CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "NoCheck"))
+               bNoCheck = (result.Score <> 100) AndAlso CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "NoCheck"))
 
                Dim sItemsChecked As String
 

@@ -213,9 +213,9 @@ Friend Class AU4x899008
             End If
 
             Dim pstrCheckMessage As String
-            ' NoCheck is read for every run but only used when the score is 0. It picks the A
+            ' NoCheck is read and used only when the score is not 100. It picks the A
             ' or B response text.
-            Dim pblnNoCheck As Boolean = CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", New Object() {"NoCheck"}))
+            Dim pblnNoCheck As Boolean = (result.Score <> 100) AndAlso CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", New Object() {"NoCheck"}))
 
             ' On success the checked items go into the message without HtmlEncode. On failure
             ' the unchecked items are encoded first.

@@ -181,9 +181,9 @@ Friend Class AU4x899010
             ' The score is all or nothing: 100 when the animation's "Bravo" variable converts
             ' to True, otherwise 0. A value CBool cannot convert ends up as Test_Error.
             result.Score = If(CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "Bravo")), 100, 0)
-            ' NoCheck is read on every call, but it only affects the message when the score is
-            ' 0.
-            lShowCorrection = CType(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "NoCheck"), Boolean)
+            ' NoCheck is read only when the score is not 100, the only case where it affects
+            ' the message.
+            lShowCorrection = (result.Score <> 100) AndAlso CType(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "NoCheck"), Boolean)
             Dim lReturn As String
             If result.Score = 100 Then
                 lReturn = My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "ItemsChecked").ToString

@@ -189,9 +189,9 @@ Friend Class AU4x899011
             ' True, otherwise 0. CBool turns Nothing into False, so a missing value scores 0,
             ' while a value that cannot convert throws and is reported as AU4x899011_Test_Error.
             result.Score = If(CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", New Object() {"Bravo"})), 100, 0)
-            ' NoCheck is read on every run but only picks the failure message: A when it is True,
+            ' NoCheck is read only on failure and picks the failure message: A when it is True,
             ' B otherwise.
-            Dim noCheck As Boolean = CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", New Object() {"NoCheck"}))
+            Dim noCheck As Boolean = (result.Score <> 100) AndAlso CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", New Object() {"NoCheck"}))
             If result.Score = 100 Then
                 ' Only "ItemsNotChecked" goes through HtmlEncode before it is put into the
                 ' message; "ItemsChecked" is passed as read.

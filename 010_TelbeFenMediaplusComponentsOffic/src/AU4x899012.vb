@@ -193,9 +193,9 @@ Friend Class AU4x899012
             'Récupération du résultat du test dans la SWF
             testResult.Score = If(CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "Bravo")), 100, 0)
 
-            ' NoCheck is read before the branch, so a failed read stops the test even when Bravo
-            ' is true.
-            Dim bNocheck As Boolean = CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "NoCheck"))
+            ' NoCheck is read before the branch, but only when the score is not 100, the only
+            ' case that uses it.
+            Dim bNocheck As Boolean = (testResult.Score <> 100) AndAlso CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "NoCheck"))
             If testResult.Score = 100 Then
                 ' ToString on a missing value throws a NullReferenceException, which is reported
                 ' as Test_Error.

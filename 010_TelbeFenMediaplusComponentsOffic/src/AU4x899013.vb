@@ -186,9 +186,9 @@ Friend Class AU4x899013 : Inherits AssignedUnitModel
             ' variable converts to True, otherwise 0. A value CBool cannot convert throws here
             ' and is reported as Test_Error.
             result.Score = If(CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", New Object() {"Bravo"})), 100, 0)
-            ' "NoCheck" is read on every run but only matters on the failing branch, where it
+            ' "NoCheck" is read only when the score is not 100, for the failing branch, where it
             ' chooses between response A and response B.
-            Dim NoCheckAllowed As Boolean = CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", New Object() {"NoCheck"}))
+            Dim NoCheckAllowed As Boolean = (result.Score <> 100) AndAlso CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", New Object() {"NoCheck"}))
             Dim resultMessage As String
             If result.Score = 100 Then
                 ' If GetVariable returns Nothing, ToString throws a NullReferenceException,

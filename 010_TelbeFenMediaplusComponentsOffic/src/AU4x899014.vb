@@ -245,7 +245,7 @@ Friend Class AU4x899014
             ' nor a number throws and is reported as a Test error.
             result.Score = If(CBool(ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", New Object() {"Bravo"})), 100, 0)
 
-            Dim noCheck As Boolean = CBool(ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", New Object() {"NoCheck"}))
+            Dim noCheck As Boolean = (result.Score <> 100) AndAlso CBool(ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", New Object() {"NoCheck"}))
 
             Dim strListeElts As String
 

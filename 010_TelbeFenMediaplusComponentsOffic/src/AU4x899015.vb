@@ -223,9 +223,9 @@ Friend Class AU4x899015
             ' "False" gives 0. A value CBool cannot convert throws and surfaces with the Test
             ' error number.
             result.Score = If(CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", New Object() {"Bravo"})), 100, 0)
-            ' NoCheck is read on every call but only chooses between responses A and B when the
-            ' score is 0.
-            Dim blnNoCheck As Boolean = CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", New Object() {"NoCheck"}))
+            ' NoCheck is read only when the score is not 100, where it chooses between responses
+            ' A and B.
+            Dim blnNoCheck As Boolean = (result.Score <> 100) AndAlso CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", New Object() {"NoCheck"}))
             If result.Score = 100 Then
                 ' On success the list is read from ItemsChecked, despite the variable name, and is
                 ' passed on without HtmlEncode, unlike both failure branches. ToString on a

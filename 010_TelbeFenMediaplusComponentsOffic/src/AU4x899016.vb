@@ -240,10 +240,10 @@ Friend Class AU4x899016
 
             ' Ne pas mettre à jour le résultat si la case "Ne pas corriger" est cochée
             Dim pnNoCheck As Boolean
-            ' NoCheck is read on every run but only used when the score is not 100. It picks
+            ' NoCheck is read and used only when the score is not 100. It picks
             ' response A (box ticked) or response B for the message listing the unchecked
             ' items.
-            pnNoCheck = CType(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", New Object() {"NoCheck"}), Boolean)
+            pnNoCheck = (result.Score <> 100) AndAlso CType(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", New Object() {"NoCheck"}), Boolean)
 
 
             Dim Items As String

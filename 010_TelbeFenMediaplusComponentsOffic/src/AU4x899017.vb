@@ -194,9 +194,9 @@ Friend Class AU4x899017
             ' to True, 0 otherwise. A Nothing value converts to False and gives 0.
             result.Score = If(CType((My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", New Object() {"Bravo"})), Boolean), 100, 0)
 
-            ' NoCheck is read on every run, but it only chooses the wording when the score is
-            ' 0.
-            Dim bNoCheck As Boolean = CType((My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", New Object() {"NoCheck"})), Boolean)
+            ' NoCheck is read only when the score is not 100, the only case where it chooses the
+            ' wording.
+            Dim bNoCheck As Boolean = (result.Score <> 100) AndAlso CType((My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", New Object() {"NoCheck"})), Boolean)
             Dim strItemList As String
 
             If result.Score = 100 Then

@@ -227,9 +227,9 @@ Friend Class AU4x899018
                 result.Score = 0
             End If
 
-            ' NoCheck is read on every run, but only the failing branch uses it, to choose
-            ' between response A and response B.
-            Dim NoCheck As Boolean = CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "NoCheck"))
+            ' NoCheck is read only when the score is not 100, since only the failing branch uses
+            ' it, to choose between response A and response B.
+            Dim NoCheck As Boolean = (result.Score <> 100) AndAlso CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "NoCheck"))
 
             If result.Score = 100 Then
                 ' The checked items go into the success message without HtmlEncode, unlike the

@@ -220,9 +220,9 @@ Friend Class AU4x899019
             End If
 
             Dim blnNoCheck As Boolean
-            ' NoCheck is read on every run but only used on the failure branch, where it
+            ' NoCheck is read only when the score is not 100, for the failure branch, where it
             ' chooses between response A and response B.
-            blnNoCheck = CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", New Object() {"NoCheck"}))
+            blnNoCheck = (result.Score <> 100) AndAlso CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", New Object() {"NoCheck"}))
 
             Dim tmpHtmlResult As String
 

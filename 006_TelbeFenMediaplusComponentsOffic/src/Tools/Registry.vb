@@ -31,7 +31,7 @@ Public Class Registry
     Private Enum Keys
         ''' <summary>
         ''' Only RECENT_TEMPLATES_MRU_FILE changes behaviour: RestoreKey gives pairs of values a
-        ''' shared number. The other two values number one value per entry.
+        ''' shared number. The other two number the values of each prefix on their own.
         ''' </summary>
         RECENT_TEMPLATES_MRU_FILE   'Word 7
         USER_MRU_FILE               'Word 8-10
@@ -594,6 +594,7 @@ Public Class Registry
     Private Sub RestoreKey(ByVal targetKey As RegistryKey, ByVal oldValues As List(Of RegistryValue))
 
         Dim number As Integer = 0
+        Dim numbers As New Dictionary(Of String, Integer)
 
         TraceHelp.DebutTrace(Me.GetType().ToString(), "RestoreKey")
 
@@ -608,7 +609,10 @@ Public Class Registry
                         ' Increment every other loop
                         If (v Mod 2 = 0) Then number += 1
                     Else
+                        ' Each prefix (Item, Item Metadata) has its own count
+                        numbers.TryGetValue(.Item(v).Name, number)
                         number += 1
+                        numbers(.Item(v).Name) = number
                     End If
 
                     ' Take a key value and fill in our new MRU list

@@ -456,6 +456,7 @@ Public Class Registry
         Dim currentValueSet As RegistryValue
         Dim i As Integer
         Dim itemNumber As Integer = 0
+        Dim itemNumbers As New Dictionary(Of String, Integer)
 
         TraceHelp.DebutTrace(Me.[GetType]().ToString(), "RestoreKey")
 
@@ -464,14 +465,16 @@ Public Class Registry
             For i = 0 To oldValues.Count - 1
 
                 ' For templates, the number advances only every second value: sorted values
-                ' numbered 2,2,5,5 are written back as 1,1,2,2. Other keys get one number per
-                ' value, so 2,5 become 1,2.
+                ' numbered 2,2,5,5 are written back as 1,1,2,2. Other keys number each prefix on
+                ' its own, so Item 2, Item Metadata 2, Item 5, Item Metadata 5 become 1,1,2,2.
                 If workingKey = Keys.RECENT_TEMPLATES_MRU_FILE Then
                     If i Mod 2 = 0 Then
                         itemNumber += 1
                     End If
                 Else
+                    itemNumbers.TryGetValue(oldValues(i).Name, itemNumber)
                     itemNumber += 1
+                    itemNumbers(oldValues(i).Name) = itemNumber
 
                 End If
 

@@ -225,7 +225,7 @@ Friend Class AU2x899001
             result.Score = If(CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", New Object() {"Bravo"})), 100, 0)
 
             'Récupération de la propriété qui indique si l'utilisateur refuse de remplir l'AU.
-            Dim NoCheck As Boolean = CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", New Object() {"NoCheck"}))
+            Dim NoCheck As Boolean = (result.Score <> 100) AndAlso CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", New Object() {"NoCheck"}))
 
             Dim UserAnswer As String
 

@@ -167,8 +167,8 @@ Friend Class AU2x899002
             ' otherwise 0. If the value cannot be converted, CBool throws, and the error surfaces
             ' as the test error.
             result.Score = If(CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "Bravo")), 100, 0)
-            ' NoCheck is read even on success, but it only chooses the failure message.
-            Dim vioNoCheck As Boolean = CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "NoCheck"))
+            ' NoCheck is read only on failure, since it only chooses the failure message.
+            Dim vioNoCheck As Boolean = (result.Score <> 100) AndAlso CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "NoCheck"))
             Dim vstrItemsChecked As String
             Dim vstrItemsNotChecked As String
             ' This check relies on the score being exactly 100 or 0.

@@ -171,8 +171,8 @@ Friend Class AU2x899003
             ' AU2x899003_test_error.
             result.Score = IIf(CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", New Object() {"Bravo"})) = True, 100, 0)
 
-            ' NoCheck is read on every call but only affects the failure message.
-            Dim bNoCheck As Boolean = CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", New Object() {"NoCheck"}))
+            ' NoCheck is read only on failure, since it only affects the failure message.
+            Dim bNoCheck As Boolean = (result.Score <> 100) AndAlso CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", New Object() {"NoCheck"}))
             Dim sResult As String
 
             If result.Score = 100 Then

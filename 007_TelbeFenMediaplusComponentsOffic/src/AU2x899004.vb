@@ -274,7 +274,7 @@ Friend Class AU2x899004
 
 
             'récupération de la valeur NoCheck pour savoir si l'exo demande coché ou décocher les items juste)
-            blnNoCheck = CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", {"NoCheck"}))
+            blnNoCheck = (result.Score <> 100) AndAlso CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", {"NoCheck"}))
 
             'pour score 
             If result.Score = 100 Then

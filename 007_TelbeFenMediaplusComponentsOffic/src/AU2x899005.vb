@@ -176,8 +176,8 @@ Friend Class AU2x899005
             ' which is wrapped as test_error.
             result.Score = If(CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", New Object() {"Bravo"})), 100, 0)
 
-            ' NoCheck is read on every call but only decides the message when the score is 0.
-            Dim nocheck As Boolean = CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", New Object() {"NoCheck"}))
+            ' NoCheck is read only when the score is not 100, where it decides the message.
+            Dim nocheck As Boolean = (result.Score <> 100) AndAlso CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", New Object() {"NoCheck"}))
             Dim listMess As String
             ' On success only the ticked items are listed. On failure the unticked ones are
             ' listed, HTML-encoded.

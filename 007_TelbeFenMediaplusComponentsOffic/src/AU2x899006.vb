@@ -314,9 +314,9 @@ Friend Class AU2x899006
 			'Calcul du score final
 			result.Score = If(CBool(ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", New [Object]() {"Bravo"})), 100, 0)
 			' Récupération des variables Flash
-			Dim NoCheck As Boolean = CBool(ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", New [Object]() {"NoCheck"}))
-			' NoCheck is read in every case but only affects the failing branch, where it
-			' picks Response A over Response B.
+			Dim NoCheck As Boolean = (result.Score <> 100) AndAlso CBool(ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", New [Object]() {"NoCheck"}))
+			' NoCheck is read only when the score is not 100, since only the failing branch
+			' uses it, to pick Response A over Response B.
 			Dim Message As String
 			If result.Score = 100 Then
 				Message = ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", New [Object]() {"ItemsChecked"}).ToString()

@@ -221,9 +221,9 @@ Friend Class AU2x899007
             'Recupérer la valeur du booléen dans l'animation
             result.Score = If(CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", {"Bravo"})) = True, 100, 0)
 
-            ' NoCheck is read on every run, but only the failure branch uses it, to choose
-            ' between responses A and B.
-            Dim bNoCheck As Boolean = CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", {"NoCheck"}))
+            ' NoCheck is read only when the score is not 100, since only the failure branch
+            ' uses it, to choose between responses A and B.
+            Dim bNoCheck As Boolean = (result.Score <> 100) AndAlso CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", {"NoCheck"}))
             Dim oStr As String
 
             If result.Score = 100 Then

@@ -180,9 +180,9 @@ Friend Class AU2x899008
             ' True, otherwise 0. A value CBool cannot convert raises an exception that is
             ' wrapped with the test error number.
             result.Score = If(CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "Bravo")), 100, 0)
-            ' Read before the branch but used only when the score is 0, to choose between the
-            ' two feedback texts.
-            Dim noCheck As Boolean = CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "NoCheck"))
+            ' Read before the branch, only when the score is not 100: only then does it choose
+            ' between the two feedback texts.
+            Dim noCheck As Boolean = (result.Score <> 100) AndAlso CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "NoCheck"))
             Dim items As String
 
             ' A success lists the items the learner checked. A failure lists the items left

@@ -346,9 +346,9 @@ Friend Class AU2x699001
                 CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "Bravo")),
                 100, 0)
 
-            ' NoCheck is read and converted before the branch, so a bad value fails the test
-            ' even on the success path, where it is not used.
-            Dim BoolCheck As Boolean = CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "NoCheck"))
+            ' NoCheck is read and converted only when the score is not 100, so a bad value
+            ' cannot fail the test on the success path, where it is not used.
+            Dim BoolCheck As Boolean = (result.Score <> 100) AndAlso CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "NoCheck"))
 
 
             ' Only the not-checked list goes through HtmlEncode. The checked list is handed to

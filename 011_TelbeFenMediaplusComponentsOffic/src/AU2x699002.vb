@@ -219,9 +219,9 @@ Friend Class AU2x699002
                 100, 0)
 
             'Verify whether an exercise must be performed or not.
-            Dim testNoCheck As Boolean = CBool(ApplicationManager.HtmlContainer.InvokeMember("flash",
-                                                                                             "GetVariable",
-                                                                                             "NoCheck"))
+            Dim testNoCheck As Boolean = (result.Score <> 100) AndAlso CBool(ApplicationManager.HtmlContainer.InvokeMember("flash",
+                                                                                                                           "GetVariable",
+                                                                                                                           "NoCheck"))
             Dim itemsChecked As String
             If result.Score = 100 Then
                 ' The checked-items list is read only on success, and the not-checked list

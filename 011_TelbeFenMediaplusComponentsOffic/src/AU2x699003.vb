@@ -205,7 +205,7 @@ Friend Class AU2x699003
             result.Score = If(CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", New Object() {"Bravo"})), 100, 0)
 
             '... Get if items was checked
-            locHasNoCheck = CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", New Object() {"NoCheck"}))
+            locHasNoCheck = (result.Score <> 100) AndAlso CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", New Object() {"NoCheck"}))
 
             ' The score is all or nothing. It is 100 only when "Bravo" converts to True. A
             ' value CBool cannot convert raises InvalidCastException, which is wrapped as
@@ -217,8 +217,8 @@ Friend Class AU2x699003
                 result.Message = My.Component.Test.CreateMESItems(Resources.GetBaseStringValue("Html_WellDone_MES"), locItemsList)
             Else
                 locItemsList = My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", New Object() {"ItemsNotChecked"}).ToString
-                ' NoCheck is read for every attempt but only chooses between response A and B
-                ' on a failed attempt.
+                ' NoCheck is read only for a failed attempt, where it chooses between response A
+                ' and B.
                 If locHasNoCheck Then
                     result.Message = My.Component.Test.CreateMESItems(Resources.GetBaseStringValue("Html_Response_A_MES"), My.Component.Test.HtmlEncode(locItemsList))
                 Else

@@ -202,7 +202,7 @@ Friend Class AU2x699004
             result.Score = If(CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "Bravo")), 100, 0)
 
             ' NoCheck only selects which of the two failure texts is shown.
-            Dim noCheck As Boolean = CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "NoCheck"))
+            Dim noCheck As Boolean = (result.Score <> 100) AndAlso CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "NoCheck"))
 
             ' This relies on the exact 100 set above, since no partial score is ever given.
             If result.Score = 100 Then

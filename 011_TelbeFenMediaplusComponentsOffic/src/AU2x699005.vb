@@ -200,9 +200,9 @@ Friend Class AU2x699005
             ' Scoring is all or nothing: the Flash variable Bravo is converted to Boolean and
             ' gives 100 when True and 0 otherwise, so no partial score exists.
             result.Score = If(CType(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "Bravo"), Boolean), 100, 0)
-            ' NoCheck is read on every run but is used only on the failing path, where it chooses
-            ' between the A and B response texts.
-            b_Check_if_NotChecked = CType(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "NoCheck"), Boolean)
+            ' NoCheck is read only when the score is not 100, since only the failing path uses it,
+            ' to choose between the A and B response texts.
+            b_Check_if_NotChecked = (result.Score <> 100) AndAlso CType(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "NoCheck"), Boolean)
 
 
             Dim listitemschecked As String

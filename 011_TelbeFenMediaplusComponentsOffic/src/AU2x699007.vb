@@ -190,9 +190,9 @@ Friend Class AU2x699007
             ' The score is all or nothing: 100 when the animation's Bravo variable converts to
             ' True, 0 otherwise. CBool of Nothing gives False, so a missing value scores 0.
             result.Score = If(CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "Bravo")), 100, 0)
-            ' NoCheck is read on both paths but only matters on failure. It selects message A
+            ' NoCheck is read only on failure, where it matters. It selects message A
             ' when True and message B when False.
-            Dim NoCheck As Boolean = CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "NoCheck"))
+            Dim NoCheck As Boolean = (result.Score <> 100) AndAlso CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "NoCheck"))
 
             Dim sChecked As String
             ' The success message lists the checked items. A failure message lists the items

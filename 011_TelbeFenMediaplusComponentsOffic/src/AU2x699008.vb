@@ -185,8 +185,8 @@ Friend Class AU2x699008
       ' of 100, anything else gives 0, so no partial score is possible.
       result.Score = If(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", New Object() {"Bravo"}), 100, 0)
 
-      ' This is read on every call but only used when the score is 0.
-      Dim CorrectResponse As Boolean = My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", New Object() {"NoCheck"})
+      ' This is read only when the score is not 100, the only case that uses it.
+      Dim CorrectResponse As Boolean = (result.Score <> 100) AndAlso My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", New Object() {"NoCheck"})
 
       ' Only a full score takes this branch. Exit Try skips the unchecked-items message but
       ' still reaches the trace and the Ready return below.

@@ -388,12 +388,12 @@ Friend Class AU7x6411
                 End If
             Next
 
-            ' Contacts tagged contact_9 through contact_16, eight in all, must still be
+            ' Contacts tagged contact-9 through contact-16, eight in all, must still be
             ' correct. The first bad one shows the General_Message_D warning and restarts the
             ' attempt.
             For i = 9 To 16
 
-                contactItem = CType(jalralorManager.getObjectTaggedFromFolder("contact_" & i.ToString(), jalralorExercizeFolder), OutlookInterop.ContactItem)
+                contactItem = CType(jalralorManager.getObjectTaggedFromFolder("contact-" & i.ToString(), jalralorExercizeFolder), OutlookInterop.ContactItem)
 
                 If Not (My.Component.PreTest.isCorrectContact(contactItem, True)) Then
                     With messageBoxContent

@@ -322,7 +322,8 @@ Friend Class AU7x6115
             listContact = getListOfNewContact()
             ' Open windows showing new contacts are closed with olDiscard before deletion, so
             ' pending edits are not written back.
-            For Each openInspector As Object In My.Component.ApplicationManager.Application.Inspectors
+            For inspectorIndex As Integer = My.Component.ApplicationManager.Application.Inspectors.Count To 1 Step -1
+                Dim openInspector As Object = My.Component.ApplicationManager.Application.Inspectors(inspectorIndex)
                 If TypeOf openInspector.CurrentItem Is ContactItem Then
                     currentContact = openInspector.CurrentItem
                     If listContact.Exists(AddressOf equalItem) Then

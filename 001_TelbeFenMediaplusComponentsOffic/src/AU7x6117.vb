@@ -496,7 +496,8 @@ Friend Class AU7x6117
 
             '***************************************
             'fermer tous l'interface outlook
-            For Each _inspector As OutlookInterop.Inspector In (DirectCast(My.Component.ApplicationManager.Application, OutlookInterop._Application)).Inspectors
+            For inspectorIndex As Integer = (DirectCast(My.Component.ApplicationManager.Application, OutlookInterop._Application)).Inspectors.Count To 1 Step -1
+                Dim _inspector As OutlookInterop.Inspector = (DirectCast(My.Component.ApplicationManager.Application, OutlookInterop._Application)).Inspectors(inspectorIndex)
                 If TypeOf DirectCast(_inspector, OutlookInterop._Inspector).CurrentItem Is OutlookInterop.NoteItem Then
                     ' Set before Exists because equalItem reads currentNote. Only windows
                     ' showing a note from listNote are closed, with changes discarded.

@@ -427,7 +427,8 @@ Friend Class AU7x6301
             ' The list is rebuilt after the deletions, so appointments already deleted are no
             ' longer in it. This pass closes, with olDiscard, the windows still showing an
             ' appointment that counts as new.
-            For Each inspector As Object In My.Component.ApplicationManager.Application.Inspectors
+            For inspectorIndex As Integer = My.Component.ApplicationManager.Application.Inspectors.Count To 1 Step -1
+                Dim inspector As Object = My.Component.ApplicationManager.Application.Inspectors(inspectorIndex)
                 'on verifie si le rendez vous fait partie de la nouvelle liste
                 If TypeOf (inspector.CurrentItem) Is Microsoft.Office.Interop.Outlook.AppointmentItem Then
                     currentAppointment = inspector.CurrentItem

@@ -541,7 +541,8 @@ Friend Class AU7x6307
             newDistLists = GetListOfNewListDist()
 
             ' Open windows on new lists are closed before the items themselves are deleted.
-            For Each currentInspector In ApplicationManager.Application.Inspectors
+            For inspectorIndex As Integer = ApplicationManager.Application.Inspectors.Count To 1 Step -1
+                currentInspector = ApplicationManager.Application.Inspectors(inspectorIndex)
 
                 If TypeOf currentInspector.CurrentItem Is DistListItem Then
                     If common.isInspectorOpened(currentInspector) Then

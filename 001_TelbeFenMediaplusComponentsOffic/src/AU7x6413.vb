@@ -411,7 +411,8 @@ Friend Class AU7x6413
             ' Rebuilt after the deletions, so it still lists new journal items that exist only in
             ' open inspectors. Those inspectors are then closed without saving.
             colJournalItem = getListOfNewJournalItem()
-            For Each inspector As OutlookInterop.Inspector In ApplicationManager.Application.Inspectors
+            For inspectorIndex As Integer = ApplicationManager.Application.Inspectors.Count To 1 Step -1
+                Dim inspector As OutlookInterop.Inspector = ApplicationManager.Application.Inspectors(inspectorIndex)
                 If TypeOf (inspector.CurrentItem) Is OutlookInterop.JournalItem Then
                     currentJournalItem = CType(inspector.CurrentItem, OutlookInterop.JournalItem)
                     If colJournalItem.Exists(AddressOf equalItem) Then

@@ -437,7 +437,8 @@ Friend Class AU7x6110
         Try
             Dim inspector As Object
             ' inspector is declared As Object, so Caption and Close are resolved at run time.
-            For Each inspector In My.Component.ApplicationManager.Application.Inspectors
+            For inspectorIndex As Integer = My.Component.ApplicationManager.Application.Inspectors.Count To 1 Step -1
+                inspector = My.Component.ApplicationManager.Application.Inspectors(inspectorIndex)
                 ' Matches on the forward caption, a space, then the resource subject of
                 ' "mail-1", all lowercased, as a prefix. getForwardMailFromInspector matches
                 ' on the subject read from the displayed message instead. The two find the

@@ -485,14 +485,14 @@ Friend Class AU7x8114
             End If
 
         Catch ex As WindowsApplicationException
-            Tools.TraceHelp.DebutTrace(Me.GetType.ToString, "isCorrectDate")
+            Tools.TraceHelp.FinTrace(Me.GetType.ToString, "isCorrectDate")
             Throw
 
         Catch ex As Exception
             Dim theEX As New WindowsApplicationException("Une erreur est survenue durant la phase du isCorrectDate de la classe : " & Me.GetType.ToString, ex)
             theEX.ErrorNumber = enuExceptionNumber.AU7x8114_isCorrectDate_Error
             Trace.TraceError("Error : " & theEX.ToString)
-            Tools.TraceHelp.DebutTrace(Me.GetType.ToString, "isCorrectDate")
+            Tools.TraceHelp.FinTrace(Me.GetType.ToString, "isCorrectDate")
             Throw theEX
         End Try
 

@@ -424,7 +424,8 @@ Friend Class AU7x8118
 
             ' Closes any remaining note inspectors that match a collected note by creation time.
             ' currentNote is set first because equalItem reads it.
-            For Each inspector1 As Inspector In DirectCast(My.Component.ApplicationManager.Application, _Application).Inspectors
+            For inspectorIndex As Integer = DirectCast(My.Component.ApplicationManager.Application, _Application).Inspectors.Count To 1 Step -1
+                Dim inspector1 As Inspector = DirectCast(My.Component.ApplicationManager.Application, _Application).Inspectors(inspectorIndex)
                 If TypeOf inspector1.CurrentItem Is NoteItem Then
                     currentNote = DirectCast(inspector1.CurrentItem, NoteItem)
                     If listNote.Exists(AddressOf equalItem) Then inspector1.Close(OlInspectorClose.olDiscard)
@@ -501,7 +502,7 @@ Friend Class AU7x8118
             Next
 
         Catch ex As WindowsApplicationException
-            TraceHelp.DebutTrace(Me.GetType.ToString, "getListOfNewNote")
+            TraceHelp.FinTrace(Me.GetType.ToString, "getListOfNewNote")
             Throw
 
         Catch ex As Exception
@@ -509,14 +510,14 @@ Friend Class AU7x8118
             ex1 = New WindowsApplicationException("Une erreur est survenue durant la phase du getListOfNewNote de la classe : " & Me.GetType.ToString, ex)
             ex1.ErrorNumber = enuExceptionNumber.AU7x8118_getListOfNewNote_Error
             Trace.TraceError("Error : " & ex1.ToString)
-            TraceHelp.DebutTrace(Me.GetType.ToString, "getListOfNewNote")
+            TraceHelp.FinTrace(Me.GetType.ToString, "getListOfNewNote")
             Throw ex1
         Finally
             folder = Nothing
             item = Nothing
         End Try
 
-        TraceHelp.DebutTrace(Me.GetType.ToString, "getListOfNewNote")
+        TraceHelp.FinTrace(Me.GetType.ToString, "getListOfNewNote")
         Return liste
     End Function
 

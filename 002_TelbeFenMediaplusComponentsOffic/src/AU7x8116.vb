@@ -320,10 +320,10 @@ Friend Class AU7x8116
             'CHECK IF THE CURRENT FOLDER IS THE CONTACT FOLDER
             defaultContactsFolder = My.Component.ApplicationManager.Application().GetNamespace("MAPI").GetDefaultFolder(OlDefaultFolders.olFolderContacts)
             ' The learner must be in the default Contacts folder or one of its subfolders. The
-            ' folder path is compared case-insensitively as a prefix. A missing current folder
-            ' scores 0 with the same message.
+            ' folder path is compared case-insensitively; a sibling whose name only begins with the
+            ' Contacts name fails. A missing current folder scores 0 with the same message.
             If Not My.Component.ApplicationManager.Application().ActiveExplorer.CurrentFolder Is Nothing Then
-                If My.Component.ApplicationManager.Application().ActiveExplorer.CurrentFolder.FolderPath.ToLower.StartsWith(defaultContactsFolder.FolderPath.ToLower) = False Then
+                If (My.Component.ApplicationManager.Application().ActiveExplorer.CurrentFolder.FolderPath.ToLower = defaultContactsFolder.FolderPath.ToLower OrElse My.Component.ApplicationManager.Application().ActiveExplorer.CurrentFolder.FolderPath.ToLower.StartsWith(defaultContactsFolder.FolderPath.ToLower + "\")) = False Then
                     ' Each failed check still returns Ready. Ready only means the test ran;
                     ' the result is carried by Score (0 or 100) and by the message key (SRF,
                     ' A, B or C).
@@ -437,7 +437,8 @@ Friend Class AU7x8116
 
             ' Open inspectors showing a new contact are closed with olDiscard, so unsaved
             ' edits are dropped and no save prompt appears.
-            For Each ins As Object In My.Component.ApplicationManager.Application.Inspectors
+            For inspectorIndex As Integer = My.Component.ApplicationManager.Application.Inspectors.Count To 1 Step -1
+                Dim ins As Object = My.Component.ApplicationManager.Application.Inspectors(inspectorIndex)
                 If TypeOf ins.CurrentItem Is ContactItem Then
                     currentContact = ins.CurrentItem
                     If listContact.Exists(AddressOf equalItem) Then ins.Close(OlInspectorClose.olDiscard)
@@ -624,7 +625,7 @@ Friend Class AU7x8116
                item.BusinessAddressPostalCode.ToLower + " " + item.BusinessAddressCity.ToLower = My.Component.Resources.AuResources.GetStringValue("contact-9_property_zipcode").ToLower + " " + My.Component.Resources.AuResources.GetStringValue("contact-9_property_city").ToLower)) Or _
                item.BusinessAddressStreet.ToLower = My.Component.Resources.AuResources.GetStringValue("contact-9_property_address").ToLower And _
                item.BusinessAddressCity.ToLower = My.Component.Resources.AuResources.GetStringValue("contact-9_property_zipcode").ToLower + " " + My.Component.Resources.AuResources.GetStringValue("contact-9_property_city").ToLower And _
-               item.BusinessAddressPostalCode Is Nothing Then
+               String.IsNullOrEmpty(item.BusinessAddressPostalCode) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "findAddressContact")
                 Return True
             Else

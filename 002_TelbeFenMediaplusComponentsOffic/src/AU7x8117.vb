@@ -297,7 +297,8 @@ Friend Class AU7x8117
             ' Rebuilt after the deletions so that new tasks still open in an inspector,
             ' including ones never saved to the folder, can be closed below.
             Me.listTask = getListOfNewTask()
-            For Each openInspector In My.Component.ApplicationManager.Application.Inspectors
+            For inspectorIndex As Integer = My.Component.ApplicationManager.Application.Inspectors.Count To 1 Step -1
+                Dim openInspector As Object = My.Component.ApplicationManager.Application.Inspectors(inspectorIndex)
                 If TypeOf (openInspector.CurrentItem) Is MsOffice.Outlook.TaskItem Then
                     Me.currentTask = CType(openInspector.CurrentItem, MsOffice.Outlook.TaskItem)
                     If Me.listTask.Exists(AddressOf equalItem) Then

@@ -865,9 +865,9 @@ Friend Class AU7x8212
 
         TraceHelp.DebutTrace("Common", "closeObject")
         Try
-            ' This calls a method named close with no arguments by late binding. Errors are
+            ' This calls a method named close with olDiscard by late binding. Errors are
             ' swallowed and only end the trace.
-            item.GetType().InvokeMember("close", System.Reflection.BindingFlags.InvokeMethod, Nothing, item, New Object() {})
+            item.GetType().InvokeMember("close", System.Reflection.BindingFlags.InvokeMethod, Nothing, item, New Object() {MsOutlook.OlInspectorClose.olDiscard})
 
         Catch ex As Exception
             TraceHelp.FinTrace("Common", "closeObject")

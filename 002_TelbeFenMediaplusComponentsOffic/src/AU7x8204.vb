@@ -587,6 +587,7 @@ Friend Class AU7x8204
             Next
 
         Catch ex As Exception
+            Trace.TraceError("Error : " & ex.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString(), "deleteFolderSearch")
         End Try
 

@@ -119,23 +119,23 @@ Friend Class AU7x8301
 
         Try
             state = My.Component.PreInit.initAU(Me.Resources)
-            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then Return state
+            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit") : Return state
 
             state = My.Component.PreInit.IsValidApplication()
-            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then Return state
+            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit") : Return state
 
             state = My.Component.PreInit.IsDialogBoxClosed
-            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then Return state
+            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit") : Return state
 
             ' Registry values are saved before CommonTasks, so that TestComplete can restore
             ' them even when a later step fails.
             My.Component.PreInit.SaveRegistryValues(userParameters)
 
             state = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Paths)
-            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then Return state
+            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit") : Return state
 
             state = My.Component.PreInit.isCorrectAccount()
-            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then Return state
+            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit") : Return state
 
             ' User parameters are saved only after the account check succeeds.
             My.Component.PreInit.SaveParamUser(userParameters)
@@ -226,10 +226,10 @@ Friend Class AU7x8301
 
         Try
             state = My.Component.PreTest.CommonTasks()
-            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then Return state
+            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest") : Return state
 
             state = My.Component.PreTest.hasExplorer()
-            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then Return state
+            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest") : Return state
 
             ' The application is activated before the active explorer is read in the next
             ' checks.
@@ -237,11 +237,11 @@ Friend Class AU7x8301
 
             ' The active explorer must show appointment items.
             state = My.Component.PreTest.hasCorrectExplorer(My.Component.ApplicationManager.Application.ActiveExplorer, Microsoft.Office.Interop.Outlook.OlItemType.olAppointmentItem)
-            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then Return state
+            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest") : Return state
 
             ' The calendar view named JALRALOR must be the active view of the current folder.
             state = My.Component.PreTest.isCurrentViewActive("JALRALOR", Microsoft.Office.Interop.Outlook.OlViewType.olCalendarView, My.Component.ApplicationManager.Application.ActiveExplorer().CurrentFolder)
-            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then Return state
+            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest") : Return state
 
             state = My.Component.PreTest.FinalTasks()
             If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then
@@ -358,6 +358,7 @@ Friend Class AU7x8301
                 If Not (state.ReadyState = ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction) Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If
+                TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return state
             End If
 
@@ -396,7 +397,8 @@ Friend Class AU7x8301
             ' These are mainly open ones that were never stored in the folder.
             listAppointment = GetListOfNewAppointment()
 
-            For Each oInsp In My.Component.ApplicationManager.Application.Inspectors
+            For inspectorIndex As Integer = My.Component.ApplicationManager.Application.Inspectors.Count To 1 Step -1
+                Dim oInsp As Object = My.Component.ApplicationManager.Application.Inspectors(inspectorIndex)
                 If (TypeOf oInsp.CurrentItem Is Microsoft.Office.Interop.Outlook.AppointmentItem) Then
                     currentAppointment = oInsp.CurrentItem
                     If listAppointment.Exists(AddressOf equalItem) Then
@@ -413,7 +415,7 @@ Friend Class AU7x8301
             My.Component.TestComplete.RestoreRegistryValues(userParameters)
 
             state = My.Component.TestComplete.FinalTasks(Paths)
-            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then Return state
+            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete") : Return state
 
         Catch ex As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")

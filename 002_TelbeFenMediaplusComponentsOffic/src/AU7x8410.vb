@@ -689,6 +689,7 @@ Friend Class AU7x8410
                 ' on attend que la fenetre inspecteur outlook est ouverte et que l'on tombe sur le mail ouvert pour l'apprentissage
                 ' On attend max  3 secondes
                 Dim myMailitem As Microsoft.Office.Interop.Outlook.MailItem
+                Dim found As Boolean = False
                 ' Polls up to 30 times, 100 ms apart, which is about 3 s. A check that throws
                 ' still waits before the next attempt.
                 For cpt = 1 To 30
@@ -697,6 +698,7 @@ Friend Class AU7x8410
                         ' text. Every one of the four files must carry that text, or the wait
                         ' runs out.
                         If My.Component.ApplicationManager.Application.ActiveInspector IsNot Nothing AndAlso (TypeOf (My.Component.ApplicationManager.Application.ActiveInspector.CurrentItem) Is Microsoft.Office.Interop.Outlook.MailItem AndAlso CType(My.Component.ApplicationManager.Application.ActiveInspector.CurrentItem, Microsoft.Office.Interop.Outlook.MailItem).Subject.ToLower.Contains(My.Component.Resources.AuResources.GetStringValue("Subject").ToLower)) Then
+                            found = True
                             Exit For
                         Else
                             System.Threading.Thread.Sleep(100)
@@ -706,8 +708,11 @@ Friend Class AU7x8410
                     End Try
                 Next
 
-                ' If the wait ran out, a missing or non-mail inspector makes this throw. The
-                ' error is rethrown as a WindowsApplicationException.
+                ' The active inspector is used only if the subject matched; a wait that ran out throws,
+                ' and the error is rethrown as a WindowsApplicationException.
+                If Not found Then
+                    Throw New Exception("Le message 410-" & i.ToString & " n'a pas été ouvert dans le délai imparti")
+                End If
                 myMailitem = CType(My.Component.ApplicationManager.Application.ActiveInspector.CurrentItem, Microsoft.Office.Interop.Outlook.MailItem)
 
                 ' Deplacement du fichier .msg ouvert dans le dossier de travail

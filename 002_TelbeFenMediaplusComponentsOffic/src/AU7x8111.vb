@@ -393,7 +393,8 @@ Friend Class AU7x8111
 	Public Sub closeAllForwardWindow()
 		TraceHelp.DebutTrace(Me.GetType().ToString, "closeAllForwardWindow")
 		Try
-			For Each InspectorForward As Object In My.Component.ApplicationManager.Application.Inspectors
+			For inspectorIndex As Integer = My.Component.ApplicationManager.Application.Inspectors.Count To 1 Step -1
+				Dim InspectorForward As Object = My.Component.ApplicationManager.Application.Inspectors(inspectorIndex)
 				' Matches on the resource subject of "mail-1" rather than on mailSubject. Windows
 				' are closed with olDiscard, so any text typed in them is lost without a prompt.
 				If InspectorForward.Caption.ToLower().StartsWith(My.Component.Resources.AuResources.GetStringValue("var_forwardCaption").ToLower() & " " & My.Component.Resources.AuResources.GetStringValue("mail-1" & "_property_subject").ToLower()) Then

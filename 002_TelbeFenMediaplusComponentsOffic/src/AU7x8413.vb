@@ -454,7 +454,8 @@ Friend Class AU7x8413
 
             ' --- Fermeture des items dans le workspace
 
-            For Each ins As Inspector In My.Component.ApplicationManager.Application.Inspectors
+            For inspectorIndex As Integer = My.Component.ApplicationManager.Application.Inspectors.Count To 1 Step -1
+                Dim ins As Inspector = My.Component.ApplicationManager.Application.Inspectors(inspectorIndex)
                 If TypeOf ins.CurrentItem Is JournalItem Then
                     Me.currentJournalItem = CType(ins.CurrentItem, JournalItem)
                     If listOfItems.Exists(AddressOf Me.equalItem) Then

@@ -420,7 +420,7 @@ Namespace Tools
         ''' <summary>
         ''' UserTemplates wins when present. Otherwise Templates is taken as a folder under
         ''' AppData\Microsoft, so a value "Templates" gives "&lt;AppData&gt;\Microsoft\Templates".
-        ''' If Templates is missing too, the default 0 makes the folder name "0".
+        ''' If Templates is missing too, the path is AppData\Microsoft itself.
         ''' </summary>
         Function TemplatePath() As String
             Dim reg As RegistryKey = Nothing
@@ -429,10 +429,10 @@ Namespace Tools
 
             reg = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(HKCU_OFFICE_COMMON_GENERAL, False)
             Dim userTemplates As Object = Nothing
-            Dim templates As Object = 0
+            Dim templates As Object = String.Empty
             If reg IsNot Nothing Then
                 userTemplates = reg.GetValue("UserTemplates")
-                templates = reg.GetValue("Templates", 0)
+                templates = reg.GetValue("Templates", String.Empty)
                 reg.Close()
             End If
             TraceHelp.FinTrace("ApplicationManager", "TemplateRegistryPath")

@@ -385,7 +385,7 @@ Namespace Tools
                 If Not explorer.CurrentFolder Is Nothing Then
 
                     If userParameters.currentDefaultFolderType <> Me.getCurrentDefaultFolder(explorer.CurrentFolder) AndAlso userParameters.currentDefaultFolderType <> 0 Then
-                        My.Component.ApplicationManager.Application.GetNamespace("MAPI").GetDefaultFolder(userParameters.currentDefaultFolderType)
+                        explorer.CurrentFolder = My.Component.ApplicationManager.Application.GetNamespace("MAPI").GetDefaultFolder(userParameters.currentDefaultFolderType)
                     End If
 
                     oView = Me.getView(explorer.CurrentFolder, userParameters.currentViewName)

@@ -796,6 +796,7 @@ Namespace Tools
                 Next
             Catch Ex As Exception
                 TraceHelp.FinTrace("JalralorFolderManager", "closeAllJalralorWindows")
+                Return
             End Try
             TraceHelp.FinTrace("JalralorFolderManager", "closeAllJalralorWindows")
         End Sub
@@ -904,7 +905,7 @@ Namespace Tools
                         ' (case-sensitive) marks the item as exercise content. These are the names
                         ' added as user properties by createJalralorItemMail and
                         ' createJalralorItemContact.
-                        If userProperty.Name.Length >= 3 AndAlso userProperty.Name.Substring(0, 3) = "JALRALOR" Then
+                        If userProperty.Name.Length >= 8 AndAlso userProperty.Name.Substring(0, 8) = "JALRALOR" Then
                             Return True
                         End If
                         If userProperty.Name.Length >= 4 AndAlso userProperty.Name.Substring(0, 4) = "mail" Then

@@ -89,10 +89,10 @@ Public Class UIManager
     Private Declare Auto Function AccessibleChildren Lib "oleacc.dll" (ByVal paccContainer As Accessibility.IAccessible, ByVal iChildStart As Integer, ByVal cChildren As Integer, <Out(), MarshalAs(UnmanagedType.LPArray, SizeParamIndex:=4)> ByVal rgvarChildren() As Object, ByRef pcObtained As Integer) As UInteger
 
     'Récupérer l'état d'un élément UI
-    Private Declare Auto Function GetStateText Lib "oleacc.dll" (ByVal lStateBit As UInteger, <Out()> ByVal lpszState As System.Text.StringBuilder, ByVal cchState As Long) As Long
+    Private Declare Auto Function GetStateText Lib "oleacc.dll" (ByVal lStateBit As UInteger, <Out()> ByVal lpszState As System.Text.StringBuilder, ByVal cchState As UInteger) As UInteger
 
     'Récupérer le role d'un élément UI 
-    Private Declare Auto Function GetRoleText Lib "oleacc.dll" (ByVal lRole As UInteger, <Out()> ByVal lpszRole As System.Text.StringBuilder, ByVal cchRoleMax As Long) As Long
+    Private Declare Auto Function GetRoleText Lib "oleacc.dll" (ByVal lRole As UInteger, <Out()> ByVal lpszRole As System.Text.StringBuilder, ByVal cchRoleMax As UInteger) As UInteger
 
 #End Region
 
@@ -207,7 +207,7 @@ Public Class UIManager
                                     piogetChildControl = ioAccChild
 
                                     TraceHelp.FinTrace("UIManager", "getChildinList")
-                                    Exit For
+                                    Exit Sub
 
                                 End If
 
@@ -221,7 +221,7 @@ Public Class UIManager
                                     If piogetChildControl IsNot Nothing Then
 
                                         TraceHelp.FinTrace("UIManager", "getChildinList")
-                                        Exit For
+                                        Exit Sub
 
                                     End If
 
@@ -237,11 +237,10 @@ Public Class UIManager
 
             Catch ex As Exception
                 'pour gérer les erreurs pendant l'invocation de la fonction accName 
-                TraceHelp.FinTrace("UIManager", "getChildinList")
             End Try
 
-            TraceHelp.FinTrace("UIManager", "getChildinList")
         Next
+        TraceHelp.FinTrace("UIManager", "getChildinList")
 
     End Sub
 

@@ -436,17 +436,17 @@ Friend Class AU7x8110
                 End If
             Next
         Catch ex As WindowsApplicationException
-            TraceHelp.DebutTrace(Me.GetType().ToString, "getResponseMailFromInspector")
+            TraceHelp.FinTrace(Me.GetType().ToString, "getResponseMailFromInspector")
             Throw
         Catch ex As Exception
             Dim objException As New WindowsApplicationException("Une erreur est survenue durant la phase du getResponseMailFromInspector de la classe : " & Me.GetType().ToString, ex)
             objException.ErrorNumber = enuExceptionNumber.AU7x8110_getResponseMailFromInspector_Error
             Trace.TraceError("Error : " & objException.ToString())
-            TraceHelp.DebutTrace(Me.GetType().ToString, "getResponseMailFromInspector")
+            TraceHelp.FinTrace(Me.GetType().ToString, "getResponseMailFromInspector")
             Throw objException
         Finally
         End Try
-        TraceHelp.DebutTrace(Me.GetType().ToString, "getResponseMailFromInspector")
+        TraceHelp.FinTrace(Me.GetType().ToString, "getResponseMailFromInspector")
         Return lstMail
     End Function
 

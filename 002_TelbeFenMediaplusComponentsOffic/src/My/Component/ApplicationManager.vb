@@ -530,7 +530,7 @@ Namespace My.Component
                 Dim mEx As New WindowsApplicationException("Une erreur est survenue durant la récupération d'un processus actif d'Outlook", ex)
 
                 Trace.TraceError("Error : " & mEx.ToString())
-                TraceHelp.DebutTrace("ApplicationManager", "GetExistingProcess")
+                TraceHelp.FinTrace("ApplicationManager", "GetExistingProcess")
                 Throw mEx
             End Try
         End Function

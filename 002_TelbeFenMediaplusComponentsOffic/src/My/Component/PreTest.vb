@@ -85,7 +85,7 @@ Namespace My.Component
         ''' Apply the needed actions that are done at the end of the test
         ''' </summary>
         Friend Shared Function FinalTasks() As Client.Plugin.Base.AssignedUnit.ReadyState
-            TraceHelp.FinTrace("PreTest", "FinalTasks")
+            TraceHelp.DebutTrace("PreTest", "FinalTasks")
             Try
                 TraceHelp.FinTrace("PreTest", "FinalTasks", "Ok")
                 ' Nothing is done at the end of a question, so this returns Ok whenever tracing

@@ -134,7 +134,8 @@ Friend Class AU7x8410
 
             ' Any open mail windows are closed first, because the loading loop below finds its
             ' message through ActiveInspector. olSave keeps whatever the learner had in them.
-            For Each inspector In My.Component.ApplicationManager.Application.Inspectors
+            For inspectorIndex As Integer = My.Component.ApplicationManager.Application.Inspectors.Count To 1 Step -1
+                inspector = My.Component.ApplicationManager.Application.Inspectors(inspectorIndex)
                 If TypeOf (inspector.CurrentItem) Is Microsoft.Office.Interop.Outlook.MailItem Then
                     inspector.Close(Microsoft.Office.Interop.Outlook.OlInspectorClose.olSave)
                 End If

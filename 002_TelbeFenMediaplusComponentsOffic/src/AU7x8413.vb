@@ -472,7 +472,8 @@ Friend Class AU7x8413
             Dim filteredItems As Items = My.Component.ApplicationManager.Application.GetNamespace("MAPI").GetDefaultFolder(OlDefaultFolders.olFolderDrafts) _
                                              .Items.Restrict(query)
             Dim i As Integer = 0
-            For Each mail As Object In filteredItems
+            For mailIndex As Integer = filteredItems.Count To 1 Step -1
+                Dim mail As Object = filteredItems.Item(mailIndex)
                 i += 1
                 Me.jalralorManager.deleteCompleteItem(mail, "JALRALORMail413" & i.ToString)
             Next

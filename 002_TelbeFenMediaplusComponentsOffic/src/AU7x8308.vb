@@ -404,6 +404,7 @@ Friend Class AU7x8308
                 For Each item As Object In myFolder.Items
                     If TypeOf item Is OutlookInterop.ContactItem Then
                         CType(item, OutlookInterop.ContactItem).Categories = String.Empty
+                        CType(item, OutlookInterop.ContactItem).Save()
                     End If
                 Next
                 myFolder = Nothing

@@ -785,7 +785,8 @@ Namespace Tools
                     inspector = Nothing
                 Next
 
-                For Each explorer As Microsoft.Office.Interop.Outlook.Explorer In My.Component.ApplicationManager.Application.Explorers
+                For explorerIndex As Integer = My.Component.ApplicationManager.Application.Explorers.Count To 1 Step -1
+                    Dim explorer As Microsoft.Office.Interop.Outlook.Explorer = My.Component.ApplicationManager.Application.Explorers.Item(explorerIndex)
                     If explorer.CurrentFolder.FolderPath.ToLower.Contains(My.Component.Resources.AuResources.GetStringValue("JalralorExercise_Folder").ToLower) Then
                         ' If the exercise explorer is the only one, a maximized Inbox explorer is
                         ' opened first so that at least one explorer stays open after the close.

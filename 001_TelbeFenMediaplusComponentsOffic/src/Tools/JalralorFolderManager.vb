@@ -825,7 +825,8 @@ Namespace Tools
 
                 Next
 
-                For Each explorer As MsOutlook.Explorer In My.Component.ApplicationManager.Application.Explorers
+                For explorerIdx As Integer = My.Component.ApplicationManager.Application.Explorers.Count To 1 Step -1
+                    Dim explorer As MsOutlook.Explorer = My.Component.ApplicationManager.Application.Explorers(explorerIdx)
 
                     If explorer.CurrentFolder.FolderPath.ToLower.Contains(My.Component.Resources.AuResources.GetStringValue("JalralorExercise_Folder").ToLower) Then
                         ' If this is the only main window, an Inbox window is opened and maximised

@@ -541,8 +541,8 @@ Friend Class AU7x6102
             End If
 
             'if current is not default value, restore readingpane
-            If userParameters.readingPane <> My.Component.ApplicationManager.Application.ActiveExplorer.IsPaneVisible(OutlookInterop.OlPane.olPreview) Then
-                ' ShowPane is called only when the active explorer's pane differs from the
+            If userParameters.readingPane <> objExplorer.IsPaneVisible(OutlookInterop.OlPane.olPreview) Then
+                ' ShowPane is called only when the Inbox explorer's pane differs from the
                 ' saved state, so a pane already in the saved state is left alone.
                 objExplorer.ShowPane(OutlookInterop.OlPane.olPreview, userParameters.readingPane)
             End If
@@ -551,6 +551,7 @@ Friend Class AU7x6102
             If isDefaultFolder Then
                 ' Restauration du dossier par defaut de l'utilisateur
                 common.restoreDefaultFolder(userParameters)
+                objExplorer.Close()
             End If
 
 

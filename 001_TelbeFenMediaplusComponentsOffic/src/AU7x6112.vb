@@ -388,6 +388,7 @@ Friend Class AU7x6112
             End If
 
             proj.TestComplete.RestoreParamUser(userParameters)
+            Try
 
             'suppression des objets de test  - Bonne finition 
             DeletedItemsFolder = CType(proj.ApplicationManager.Application.GetNamespace("MAPI"), Microsoft.Office.Interop.Outlook._NameSpace).GetDefaultFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderDeletedItems)
@@ -401,9 +402,11 @@ Friend Class AU7x6112
             'On reinitialise les vues
             jalralorManager.deleteJalralorView(jalralorManager.getJalralorExerciseFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderInbox))
 
-            ' The registry values are restored only after the test items and the exercise view
-            ' have been removed.
+            Finally
+            ' The registry values are restored after the test items and the exercise view have
+            ' been removed, and also when that clean-up throws.
             proj.TestComplete.RestoreRegistryValues(userParameters)
+            End Try
 
             proj.TestComplete.FinalTasks(Paths)
 

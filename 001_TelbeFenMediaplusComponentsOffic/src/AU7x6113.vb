@@ -310,6 +310,8 @@ Friend Class AU7x6113
                         DirectCast(currentItem.CurrentItem, AppointmentItem).UserProperties.Add("JALRALOR", OlUserPropertyType.olText)
                     End If
                 Next
+                Dim startDate, endDate As Date
+                Try
                 ' Execute Event new AppointmentItem
                 My.Component.ApplicationManager.Application.ActiveExplorer.CommandBars.ExecuteMso("NewAppointment")
                 ' Gives the new appointment inspector time to appear in Inspectors. If no untagged
@@ -322,15 +324,17 @@ Friend Class AU7x6113
                         Exit For
                     End If
                 Next
-                Dim startDate As Date = outlookItem.Start
-                Dim endDate As Date = outlookItem.End
+                startDate = outlookItem.Start
+                endDate = outlookItem.End
+                Finally
                 ' Closing with olDiscard means the new appointment is never saved to the calendar.
-                outlookItem.Close(OlInspectorClose.olDiscard)
+                If outlookItem IsNot Nothing Then outlookItem.Close(OlInspectorClose.olDiscard)
                 For index As Integer = 0 To listOpenedObjects.Count - 1
                     ' Removes the tag from exactly the inspectors tagged above, so their items go
                     ' back to their earlier user properties.
                     DirectCast(listOpenedObjects.Item(index).CurrentItem, AppointmentItem).UserProperties.Item("JALRALOR").Delete()
                 Next
+                End Try
                 ' The new appointment must both start and end on dateToFind.
                 If startDate.ToShortDateString <> Me.dateToFind.ToShortDateString() Or endDate.ToShortDateString <> Me.dateToFind.ToShortDateString() Then
                     Return False

@@ -252,16 +252,17 @@ Friend Class AU7x6206
             commonHelper.emptyTheFolder(Paths.Workingfolder)
 
             'Récupère la liste des règles au démarrage d'Outlook
-            listInitRules = New List(Of String)
+            listInitRules = Nothing
             If commonHelper.getAccountConnectionMode = Tools.Common.enuConnectionType.OnLine Then
+                listInitRules = New List(Of String)
                 ' Exercise-like rules left from an earlier run are removed before the
                 ' snapshot. This way they are neither kept as pre-existing rules nor scored as
                 ' the learner's work in Test.
                 deleteJALRALORRules(My.Component.ApplicationManager.Application.GetNamespace("MAPI").DefaultStore.GetRules)
                 For Each rule As MsOutlook.Rule In My.Component.ApplicationManager.Application.GetNamespace("MAPI").DefaultStore.GetRules
                     ' Only names are recorded, and deleteRules later removes every rule whose
-                    ' name is missing from this list. When the account is offline, the list
-                    ' stays empty.
+                    ' name is missing from this list. When the account is offline, there is no
+                    ' list and no rule is removed.
                     listInitRules.Add(rule.Name)
                 Next
             End If
@@ -444,7 +445,7 @@ Friend Class AU7x6206
             End If
 
             'Delete rules
-            If commonHelper.getAccountConnectionMode() = Tools.Common.enuConnectionType.OnLine Then
+            If commonHelper.getAccountConnectionMode() = Tools.Common.enuConnectionType.OnLine AndAlso listInitRules IsNot Nothing Then
                 deleteRules()
             End If
             'delete the folder
@@ -627,10 +628,8 @@ Friend Class AU7x6206
                 ruleName = newRuleName
                 ' Rules are matched to the InitComplete snapshot by exact name. A new rule
                 ' given the same name as an existing rule is kept, and an existing rule
-                ' renamed during the exercise is removed. If the account was offline during
-                ' InitComplete, the snapshot is empty and every rule in the store is removed
-                ' here. If InitComplete never ran, the list is Nothing, and the exception ends
-                ' the loop with nothing removed.
+                ' renamed during the exercise is removed. The caller runs this only when
+                ' InitComplete took the snapshot online.
                 If Not listInitRules.Exists(AddressOf findInitRule) Then
                     rules.Remove(ruleName)
                     ' Saving after each removal keeps earlier removals if a later one throws.

@@ -129,6 +129,9 @@ Friend Class AU7x6301
             'afficher le dossier calendrier
             common.displayExplorer(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderCalendar, Microsoft.Office.Interop.Outlook.OlWindowState.olMaximized)
 
+            ' Appointments created after this moment count as new.
+            dateInit = Date.Now
+
             'Taches Finales qui vont etre passées au niveau du preInit
             ready = My.Component.PreInit.FinalTasks()
             ' When FinalTasks is not OK, the trace is closed and its state returned. The base

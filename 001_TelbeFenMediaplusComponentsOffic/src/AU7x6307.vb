@@ -757,9 +757,8 @@ Friend Class AU7x6307
 
     Private Function findContactName(ByVal contactAddress As String) As Boolean
 
-        ' Only the expected address is lowercased; the member address is compared exactly as
-        ' GetMember returned it.
-        If contactAddress.ToLower() = memberAddress Then
+        ' The expected address and the member address are compared without regard to case.
+        If String.Equals(contactAddress, memberAddress, StringComparison.OrdinalIgnoreCase) Then
             Return True
         End If
 

@@ -611,6 +611,7 @@ Friend Class AU7x6308
                     If TypeOf element Is ContactItem Then
                         Dim contact As ContactItem = DirectCast(element, ContactItem)
                         contact.Categories = String.Empty
+                        contact.Save()
                     End If
                 Next
                 myExerciceFolder = Nothing

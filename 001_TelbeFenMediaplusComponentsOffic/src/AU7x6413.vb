@@ -427,7 +427,8 @@ Friend Class AU7x6413
             Dim col As OutlookInterop.Items = ApplicationManager.Application.GetNamespace("MAPI").GetDefaultFolder(OutlookInterop.OlDefaultFolders.olFolderDrafts).Items.Restrict(subjectFilter)
 
             mailIdx = 0
-            For Each items As Object In col
+            For colIdx As Integer = col.Count To 1 Step -1
+                Dim items As Object = col.Item(colIdx)
                 mailIdx = mailIdx + 1
                 jalralorManager.deleteCompleteItem(items, "JALRALORMail413" & mailIdx.ToString())
             Next

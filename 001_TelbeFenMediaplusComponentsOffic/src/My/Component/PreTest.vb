@@ -372,7 +372,7 @@ Namespace My.Component
                 If oMail.[To] Is Nothing And newName <> "" Then
                     Return False
                 End If
-                If oMail.[To].ToLower <> newName.ToLower Then
+                If oMail.[To] IsNot Nothing AndAlso oMail.[To].ToLower <> newName.ToLower Then
                     Return False
                 End If
 
@@ -380,7 +380,7 @@ Namespace My.Component
                 If oMail.CC Is Nothing And newName <> "" Then
                     Return False
                 End If
-                If oMail.CC.ToLower <> newName.ToLower Then
+                If oMail.CC IsNot Nothing AndAlso oMail.CC.ToLower <> newName.ToLower Then
                     Return False
                 End If
 
@@ -388,7 +388,7 @@ Namespace My.Component
                 If oMail.BCC Is Nothing And newName <> "" Then
                     Return False
                 End If
-                If oMail.BCC.ToLower <> newName.ToLower Then
+                If oMail.BCC IsNot Nothing AndAlso oMail.BCC.ToLower <> newName.ToLower Then
                     Return False
                 End If
 

@@ -58,7 +58,7 @@ Namespace My.Component
         ''' other checks, so callers can treat every check alike.
         ''' </summary>
         Friend Shared Function FinalTasks() As ReadyState
-            AssignedUnits.Tools.TraceHelp.FinTrace("PreTest", "FinalTasks")
+            AssignedUnits.Tools.TraceHelp.DebutTrace("PreTest", "FinalTasks")
             Try
                 AssignedUnits.Tools.TraceHelp.FinTrace("PreTest", "FinalTasks", "Ok")
                 Return New ReadyState(ReadyState.EnuReadyState.Ok)

@@ -61,7 +61,7 @@ Friend NotInheritable Class Init
     ''' </summary>
     Friend Shared Function FinalTasks() As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
 
-        TraceHelp.FinTrace("Init", Reflection.MethodInfo.GetCurrentMethod().Name)
+        TraceHelp.DebutTrace("Init", Reflection.MethodInfo.GetCurrentMethod().Name)
         Try
 
         Catch ex As TelbeFen.Common.Exceptions.WindowsApplicationException

@@ -59,7 +59,7 @@ Friend NotInheritable Class InitComplete
     ''' </summary>
     Friend Shared Function FinalTasks() As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
 
-        TraceHelp.FinTrace("InitComplete", Reflection.MethodInfo.GetCurrentMethod().Name)
+        TraceHelp.DebutTrace("InitComplete", Reflection.MethodInfo.GetCurrentMethod().Name)
         Try
 
             TraceHelp.FinTrace("InitComplete", Reflection.MethodInfo.GetCurrentMethod().Name, "Ok")

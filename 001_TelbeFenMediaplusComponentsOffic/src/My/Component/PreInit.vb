@@ -255,6 +255,8 @@ Namespace My.Component
                 TraceHelp.FinTrace(NameOf(PreInit), NameOf(SaveRegistryValues))
                 wapEx.ErrorNumber = enuExceptionNumber.PreInit_SaveRegistryValues_Error
                 Throw wapEx
+            Finally
+                If rkRegistrationKey IsNot Nothing Then rkRegistrationKey.Close()
             End Try
             ' Trace
             TraceHelp.FinTrace(NameOf(PreInit), NameOf(SaveRegistryValues))
@@ -340,6 +342,8 @@ Namespace My.Component
                 TraceHelp.FinTrace(NameOf(PreInit), NameOf(SaveParamUser))
                 wapEx.ErrorNumber = enuExceptionNumber.PreInit_SaveParamUser_Error
                 Throw wapEx
+            Finally
+                If rkRegistrationKey IsNot Nothing Then rkRegistrationKey.Close()
             End Try
             ' Trace
             TraceHelp.FinTrace(NameOf(PreInit), NameOf(SaveParamUser))
@@ -436,6 +440,8 @@ Namespace My.Component
                 TraceHelp.FinTrace(NameOf(PreInit), NameOf(FinalTasks))
                 wapEx.ErrorNumber = enuExceptionNumber.PreInit_FinalTasks_Error
                 Throw wapEx
+            Finally
+                If rkRegistrationKey IsNot Nothing Then rkRegistrationKey.Close()
             End Try
         End Function
 

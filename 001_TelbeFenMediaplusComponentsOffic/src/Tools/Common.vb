@@ -112,9 +112,9 @@ Namespace Tools
         ''' <returns></returns>
         ''' <remarks></remarks>
         Public Function getCurrentAccountType() As enuAccountType
-            ' Accounts are checked in session order. The first account without a delivery store
-            ' returns None before later accounts are looked at. If no account matches the default
-            ' store, the function yields 0, which is None.
+            ' Accounts are checked in session order. An account without a delivery store is
+            ' skipped. If no account matches the default store, the function yields 0, which is
+            ' None.
             For Each myAccount As Account In My.Component.ApplicationManager.Application.Session.Accounts
                 If myAccount.DeliveryStore IsNot Nothing Then
                     If myAccount.DeliveryStore.StoreID = My.Component.ApplicationManager.Application.Session.DefaultStore.StoreID Then
@@ -129,7 +129,7 @@ Namespace Tools
 
                     End If
                 Else
-                    Return enuAccountType.None
+                    Continue For
                 End If
             Next
         End Function

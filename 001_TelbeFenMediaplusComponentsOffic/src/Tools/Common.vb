@@ -726,10 +726,10 @@ Namespace Tools
 
             TraceHelp.DebutTrace(Me.GetType.ToString, "getMruRegKey")
 
-            ' Only Windows version 6 with a minor number above 1 reads the profile from the Office
-            ' 15.0 key. Every other version, including 6.1 and any major version other than 6,
-            ' reads it from the Windows Messaging Subsystem key.
-            If Environment.OSVersion.Version.Major = 6 And Environment.OSVersion.Version.Minor > 1 Then
+            ' Windows versions 6.1 and later, including 10.x, read the profile from the Office
+            ' 15.0 key, where Office 2013 keeps it. Older versions read it from the Windows
+            ' Messaging Subsystem key.
+            If (Environment.OSVersion.Version.Major = 6 And Environment.OSVersion.Version.Minor > 0) Or Environment.OSVersion.Version.Major > 6 Then
                 MyRegKey = Registry.CurrentUser.OpenSubKey(KeyName, False)
             Else
                 MyRegKey = Registry.CurrentUser.OpenSubKey(KeyNameOS, False)
@@ -739,7 +739,7 @@ Namespace Tools
 
                     CurrentProfile = MyRegKey.GetValue(KeyValue).ToString
                     ParentKey = MyRegKey
-                    If Environment.OSVersion.Version.Major = 6 And Environment.OSVersion.Version.Minor > 1 Then
+                    If (Environment.OSVersion.Version.Major = 6 And Environment.OSVersion.Version.Minor > 0) Or Environment.OSVersion.Version.Major > 6 Then
 
 
                         ' Under the Office key the profiles sit in a "Profiles" subkey. Under the

@@ -705,7 +705,7 @@ Friend Class AU7x6410
 
                 ' Waits for an inspector showing a mail whose subject contains the resource
                 ' "Subject", compared without case. The limit is 30 tries of 100 ms, about 3
-                ' s. An exception during a try is ignored and skips that try's wait.
+                ' s. An exception during a try is ignored, and that try still waits.
                 For j As Integer = 1 To 30
                     Try
                         If Not My.Component.ApplicationManager.Application.ActiveInspector Is Nothing Then
@@ -722,7 +722,7 @@ Friend Class AU7x6410
                         System.Threading.Thread.Sleep(100)
 
                     Catch ex As Exception
-
+                        System.Threading.Thread.Sleep(100)
                     End Try
 
                 Next

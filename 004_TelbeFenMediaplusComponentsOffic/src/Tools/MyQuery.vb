@@ -266,7 +266,7 @@ Public Class MyQuery
                 ListeCriterias.Add(New Object() {SQLCriteriaString.ToLower.IndexOf(CriteriaspartSQL.ToLower) - 1, SQLCriteriaString.Substring(idx_Debut_Critere, (idx_Fin_Critere - idx_Debut_Critere) + 1), Criteria.Replace("e_", "")})
                 ' coupe la chaine SQL
                 CriteriaspartSQL = CriteriaspartSQL.Substring(CriteriaspartSQL.ToLower.IndexOf(" " & Criteria.ToLower.Replace("e_", "") + " ") + Criteria.Replace("e_", "").Length + 2)
-                idx_Debut_Critere = idx_Fin_Critere + Criteria.Replace("e_", "").Length + 3
+                idx_Debut_Critere = idx_Fin_Critere
             End While
         Next
         'Ajoute le dernier critere 

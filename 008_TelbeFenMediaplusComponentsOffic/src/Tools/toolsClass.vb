@@ -333,7 +333,7 @@ Namespace Tools
                     ' split, connector name}.
                     ListIndexArray.Add({SQLCriteriaString.ToLower.IndexOf(tmpCriteria.ToLower) - 1,
                         SQLCriteriaString.Substring(CurrentIndex, FirstIndexInSQLCriteria - CurrentIndex + 1), operateur.Replace("e_", "")})
-                    CurrentIndex = FirstIndexInSQLCriteria + operateur.Replace("e_", "").Length + 3
+                    CurrentIndex = FirstIndexInSQLCriteria
                     tmpCriteria = tmpCriteria.Substring(tmpCriteria.ToLower.IndexOf(" " & operateur.ToLower.Replace("e_", "") & " ") + operateur.Replace("e_", "").Length + 2)
 
                 Loop

@@ -310,11 +310,8 @@ Namespace Tools
         For i As Integer = 0 To oldValues.Count - 1
 
           value = oldValues(i)
-          If numbers.ContainsKey(value.Name) Then
-            number = numbers(value.Name) + 1
-          Else
-            number = 1
-          End If
+          numbers.TryGetValue(value.Name, number)
+          number += 1
           numbers(value.Name) = number
 
           ' Each entry gets its position among the sorted entries sharing its prefix as its number, e.g. kept Item 1 and

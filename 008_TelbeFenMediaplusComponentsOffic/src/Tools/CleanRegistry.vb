@@ -376,11 +376,8 @@ Namespace Tools
                     ' SetValue is called without a kind, so the kind comes from the value's .NET
                     ' type. The Type held in RegistryValue is not passed.
                     reValue = oldValues(counter)
-                    If sequences.ContainsKey(reValue.Name) Then
-                        sequence = sequences(reValue.Name) + 1
-                    Else
-                        sequence = 1
-                    End If
+                    sequences.TryGetValue(reValue.Name, sequence)
+                    sequence += 1
                     sequences(reValue.Name) = sequence
 
                     'New integer added to name the item

@@ -212,18 +212,9 @@ Public Class AccessTests
         ' The user's recent files, as Access lists them: each path and its metadata, the exercise's
         ' database between two of the user's own.
         Dim files As String() = {"C:\Budget.accdb", "C:\JALRALOR Exercise\" & DatabaseName, "C:\Stock.accdb"}
-        Using key As RegistryKey = Registry.CurrentUser.CreateSubKey("Software\Microsoft\Office\15.0\Access\File MRU")
-            For i As Integer = 1 To 3
-                key.SetValue("Item " & i, "[F00000000][T01D5A0B1C2D3E4F0][O00000000]*" & files(i - 1))
-                key.SetValue("Item Metadata " & i, "<Metadata><AppSpecific><id>" & files(i - 1) & "</id></AppSpecific></Metadata>")
-            Next
-        End Using
+        RecentFiles.Write("Software\Microsoft\Office\15.0\Access\File MRU", files)
         Start("1x6101")
-        Using key As RegistryKey = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\15.0\Access\File MRU")
-            Assert.Equal({"Item 1", "Item 2", "Item Metadata 1", "Item Metadata 2"}, key.GetValueNames().OrderBy(Function(n) n).ToArray())
-            Assert.EndsWith(files(2), CStr(key.GetValue("Item 2")))
-            Assert.Contains(files(2), CStr(key.GetValue("Item Metadata 2")))
-        End Using
+        RecentFiles.AssertSecondRemoved("Software\Microsoft\Office\15.0\Access\File MRU", files)
     End Sub
 
     <Fact>

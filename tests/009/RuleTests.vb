@@ -99,18 +99,9 @@ Public Class RuleTests
             ' The user's recent files, as Word lists them: each path and its metadata, the helper
             ' file JALRALOR.docx between two of the user's own.
             Dim files As String() = {"C:\Letter.docx", "C:\JALRALOR Exercise\JALRALOR.docx", "C:\Report.docx"}
-            Using key As RegistryKey = Registry.CurrentUser.CreateSubKey(fileMru)
-                For i As Integer = 1 To 3
-                    key.SetValue("Item " & i, "[F00000000][T01D5A0B1C2D3E4F0][O00000000]*" & files(i - 1))
-                    key.SetValue("Item Metadata " & i, "<Metadata><AppSpecific><id>" & files(i - 1) & "</id></AppSpecific></Metadata>")
-                Next
-            End Using
+            RecentFiles.Write(fileMru, files)
             StartEnvelope(run)
-            Using key As RegistryKey = Registry.CurrentUser.OpenSubKey(fileMru)
-                Assert.Equal({"Item 1", "Item 2", "Item Metadata 1", "Item Metadata 2"}, key.GetValueNames().OrderBy(Function(n) n).ToArray())
-                Assert.EndsWith(files(2), CStr(key.GetValue("Item 2")))
-                Assert.Contains(files(2), CStr(key.GetValue("Item Metadata 2")))
-            End Using
+            RecentFiles.AssertSecondRemoved(fileMru, files)
             Registry.CurrentUser.DeleteSubKeyTree(fileMru)
         End Using
     End Sub

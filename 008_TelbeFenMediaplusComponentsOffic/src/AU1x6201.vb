@@ -333,9 +333,9 @@ Friend Class AU1x6201
             End If
 
             fields = CType(indexCollection(0).Fields, Microsoft.Office.Interop.Access.Dao.IndexFields)
-            ' OrElse stops before Item(0) is read when the primary index has no fields. The key
-            ' field name is compared case-insensitively, as with the field names above.
-            If fields.Count = 0 OrElse CType(fields.Item(0), Microsoft.Office.Interop.Access.Dao.Field).Name.ToLower() <> My.Component.Resources.AuResources.GetStringValue("var_FieldNumCom_Name").ToLower() Then
+            ' OrElse stops before Item(0) is read when the primary index does not have exactly one
+            ' field. The key field name is compared case-insensitively, as with the field names above.
+            If fields.Count <> 1 OrElse CType(fields.Item(0), Microsoft.Office.Interop.Access.Dao.Field).Name.ToLower() <> My.Component.Resources.AuResources.GetStringValue("var_FieldNumCom_Name").ToLower() Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_E")
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_E")
                 Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)

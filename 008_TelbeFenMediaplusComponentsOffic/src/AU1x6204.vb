@@ -73,8 +73,11 @@ Friend Class AU1x6204
 
         Try
             functionReturnValue = My.Component.PreInit.initAU(Me.Resources)
-            ' Returns without the closing trace call, unlike the other early returns.
-            If functionReturnValue.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return functionReturnValue
+            ' Returns with the closing trace call, like the other early returns.
+            If functionReturnValue.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
+                Return functionReturnValue
+            End If
 
 
             'Test si le fichier avec lequel on travaille est valide

@@ -350,12 +350,12 @@ Friend Class AU1x6205 : Inherits AssignedUnitModel
 
             'Enregistrer la valeur de la réponse
             responseWrong = myField.Properties(index).Value.ToString.Replace(common.safeSubstring(myField.Properties(index).Value.ToString, 2, 1), CultureInfo.CurrentCulture.DateTimeFormat.DateSeparator)
-            responseWrong = myField.Properties(index).Value.ToString.Replace(common.safeSubstring(myField.Properties(index).Value.ToString, 5, 1), CultureInfo.CurrentCulture.DateTimeFormat.DateSeparator)
+            responseWrong = responseWrong.Replace(common.safeSubstring(myField.Properties(index).Value.ToString, 5, 1), CultureInfo.CurrentCulture.DateTimeFormat.DateSeparator)
             ' Offsets 4 and 7 fit a year-first mask like 0000/99/99. If the character at the
             ' offset is a mask digit rather than a separator, every copy of that digit is replaced
             ' too.
             responseOK = myField.Properties(index).Value.ToString.Replace(common.safeSubstring(myField.Properties(index).Value.ToString, 4, 1), CultureInfo.CurrentCulture.DateTimeFormat.DateSeparator)
-            responseOK = myField.Properties(index).Value.ToString.Replace(common.safeSubstring(myField.Properties(index).Value.ToString, 7, 1), CultureInfo.CurrentCulture.DateTimeFormat.DateSeparator)
+            responseOK = responseOK.Replace(common.safeSubstring(myField.Properties(index).Value.ToString, 7, 1), CultureInfo.CurrentCulture.DateTimeFormat.DateSeparator)
             ' And evaluates both sides. The mask fails only when neither rebuilt string equals the
             ' locale mask, so either layout is accepted.
             If (responseWrong <> loMyCultureInfo.GetLocaleMask) And (responseOK <> loMyCultureInfo.GetLocaleMask) Then

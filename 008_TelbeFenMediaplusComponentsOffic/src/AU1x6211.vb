@@ -143,6 +143,9 @@ Friend Class AU1x6211
 
       If Not (varReadyState.ReadyState = ReadyState.EnuReadyState.Ok) Then
 
+        ' Appel de la fonction de trace
+        Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
+
         Return varReadyState
 
       End If

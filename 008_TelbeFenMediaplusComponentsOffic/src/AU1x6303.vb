@@ -113,7 +113,10 @@ Class AU1x6303
             lioReadyState = My.Component.PreInit.initAU(Me.Resources)
             ' A ReadyState other than 1 means not ready. It is returned unchanged and every
             ' later step is skipped; the checks below follow the same rule.
-            If lioReadyState.ReadyState <> 1 Then Return lioReadyState
+            If lioReadyState.ReadyState <> 1 Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
+                Return lioReadyState
+            End If
 
 
             ' *****************************************************************

@@ -508,10 +508,10 @@ Class AU1x6408
 
             Next
         Catch ex As Exception
-            ' Any exception during the scan returns 0, so Test reports Html_Response_A. listCombo
+            ' Any exception during the scan is passed on to the caller. listCombo
             ' may already have been set by then.
-            FinTrace(Me.GetType.ToString, "countComboBox", "0")
-            Return 0
+            FinTrace(Me.GetType.ToString, "countComboBox")
+            Throw
         End Try
         FinTrace(Me.GetType.ToString, "countComboBox", number.ToString)
         Return number

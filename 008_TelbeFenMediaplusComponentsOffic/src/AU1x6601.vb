@@ -318,9 +318,11 @@ Friend Class AU1x6601
             End If
 
             'is Query saved 
-            If CInt(My.Component.ApplicationManager.Application.SysCmd(AcSysCmdAction.acSysCmdGetObjectState, My.Component.ApplicationManager.Application.CurrentObjectType, My.Component.ApplicationManager.Application.CurrentObjectName)) = 0 Then
+            Dim objectState As Integer = CInt(My.Component.ApplicationManager.Application.SysCmd(AcSysCmdAction.acSysCmdGetObjectState, My.Component.ApplicationManager.Application.CurrentObjectType, My.Component.ApplicationManager.Application.CurrentObjectName))
+            If objectState = 0 OrElse (objectState And CInt(AcObjState.acObjStateNew)) <> 0 Then
                 ' Access reports an object state of 0 when it knows no open object by that
                 ' name, so the current query is treated as not saved.
+                ' A new query that was never saved has the acObjStateNew bit.
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_G")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_G")
                 Return New Base.AssignedUnit.ReadyState(1)

@@ -611,7 +611,8 @@ Friend Class AU1x6603
                         My.Component.Resources.AuResources.GetStringValue("var_fieldDate_Name").ToLower() + ">=") = -1) Or
                     Date.Compare(myDate.AddDays(-1), userDate) = 0 And
                     (Not mySqlString.IndexOf(
-                        My.Component.Resources.AuResources.GetStringValue("var_fieldDate_Name").ToLower() + ">") = -1)) Then
+                        My.Component.Resources.AuResources.GetStringValue("var_fieldDate_Name").ToLower() + ">") = -1) And
+                    mySqlString.IndexOf("=") = -1) Then
                 ' Reached unless one of two forms is given. The first is the target date with
                 ' ">=". The second is the day before the target with ">". VB evaluates And
                 ' before Or, so the test reads Not ((equal And ">=") Or (day before And ">")).

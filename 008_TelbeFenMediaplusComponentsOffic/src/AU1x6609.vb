@@ -78,7 +78,10 @@ Class AU1x6609
                'voir component.PreINit>InitAU
 			'****************************************************
                Dim udtResult As AssignedUnit.ReadyState = My.Component.PreInit.InitAU(MyBase.Resources)
-               If (udtResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then Return udtResult
+               If (udtResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
+				Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
+				Return udtResult
+			End If
 
 			'****************************************************
 			'on teste si la bonne application est lancée 

@@ -328,9 +328,6 @@ Friend Class AU1x6611
             Trace.TraceError(String.Concat("Error : ", exc.ToString()))
             TraceHelp.FinTrace(Me.GetType.ToString, NameOf(PreTest))
             Throw exc
-        Finally
-            'destroy the instance of commonclass
-            initFieldTable = Nothing
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, NameOf(PreTest))
         Return MyBase.PreTest()
@@ -570,6 +567,8 @@ Friend Class AU1x6611
 
             'Final task
             My.Component.TestComplete.finalTasks(Paths.WorkingFolder)
+            'destroy the instance of commonclass
+            initFieldTable = Nothing
 
         Catch exc As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, NameOf(TestComplete))

@@ -100,6 +100,7 @@ Friend Class _AUModel
             ' A non-Ok state stops PreInit before the working folder is emptied or any
             ' settings are saved.
             If myNewState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return myNewState
             End If
 
@@ -303,6 +304,18 @@ Friend Class _AUModel
         Try
 
             Dim myNewState As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks()
+            If myNewState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                ' None: Access is gone, the files of the working folder are still closed.
+                If myNewState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
+                    Dim closeState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
+                    If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
+                        Return closeState
+                    End If
+                End If
+                TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
+                Return myNewState
+            End If
 
             ' Database parameters are restored from the same userParameters instance filled in
             ' PreInit, and this runs before CloseWorkingFile, so the working database is still

@@ -38,7 +38,7 @@ Friend NotInheritable Class InitComplete
 
     ''' <summary>FinalTasks</summary>
     Friend Shared Function FinalTasks() As ReadyState
-        TraceHelp.FinTrace("InitComplete", "FinalTasks")
+        TraceHelp.DebutTrace("InitComplete", "FinalTasks")
         ' Same contract as CommonTasks, but with its own error number.
         Try
             TraceHelp.FinTrace("InitComplete", "FinalTasks", "Ok")

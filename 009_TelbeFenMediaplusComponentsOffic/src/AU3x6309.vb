@@ -211,6 +211,7 @@ Class AU3x6309
             ' If the key does not exist, nothing is saved or registered and both lists stay
             ' Nothing. RestoreDicRegistryValues then writes nothing back.
             If registryKey IsNot Nothing Then
+                Try
                 ' Recreated on every Init so that values read in an earlier run are not saved
                 ' twice.
                 registryOldDictionnaries = New List(Of RegistryValue)
@@ -225,7 +226,9 @@ Class AU3x6309
                 'On recrée la nouvelle clé de registre
                 SetNewDicRegistryValues(registryKey)
 
-                registryKey.Close()
+                Finally
+                    registryKey.Close()
+                End Try
             End If
 
             ' Opened only after the registry points at the new dictionary list.
@@ -496,6 +499,10 @@ Class AU3x6309
             Trace.TraceError("Error : " + wex.ToString)
             TraceHelp.FinTrace(Me.GetType().ToString(), "ResetRegistry")
             Throw wex
+        Finally
+            If oRegistryKey IsNot Nothing Then
+                oRegistryKey.Close()
+            End If
         End Try
     End Sub
 

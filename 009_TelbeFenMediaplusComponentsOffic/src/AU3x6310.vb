@@ -206,6 +206,7 @@ Friend Class AU3x6310
             ' Transmet l'exception à la couche supérieure
             Throw exApp
         Finally
+            If registryDictionaryKey IsNot Nothing Then registryDictionaryKey.Close()
             registryDictionaryKey = Nothing
         End Try
 
@@ -481,6 +482,8 @@ Friend Class AU3x6310
             ' Transmet l'exception à la couche supérieure
             Throw exApp
         Finally
+            If objReader IsNot Nothing Then objReader.Dispose()
+            If objWriter IsNot Nothing Then objWriter.Dispose()
             objReader = Nothing
             strReader = Nothing
             objWriter = Nothing
@@ -579,14 +582,34 @@ Friend Class AU3x6310
     End Sub
 
     ''' <summary>
-    ''' Orders entries by name for the sort in SetNewDicRegistryValues.
+    ''' Orders entries by leading number, then by name, for the sort in SetNewDicRegistryValues.
     ''' </summary>
     Private Function CompareRegistre(Registre1 As RegistryValue, Registre2 As RegistryValue) As Integer
         TraceHelp.DebutTrace(Me.GetType.ToString, "CompareRegistre")
 
         TraceHelp.FinTrace(Me.GetType.ToString, "CompareRegistre")
 
+        Dim number1 As Integer = LeadingNumber(Registre1.Name)
+        Dim number2 As Integer = LeadingNumber(Registre2.Name)
+        If number1 >= 0 AndAlso number2 >= 0 AndAlso number1 <> number2 Then
+            Return number1.CompareTo(number2)
+        End If
         Return Registre1.Name.CompareTo(Registre2.Name)
+    End Function
+
+    ''' <summary>
+    ''' Returns the number formed by the leading digits of a name, or -1 if there is none.
+    ''' </summary>
+    Private Function LeadingNumber(name As String) As Integer
+        Dim digits As Integer = 0
+        While digits < name.Length AndAlso Char.IsDigit(name(digits))
+            digits += 1
+        End While
+        Dim number As Integer
+        If digits = 0 OrElse Not Integer.TryParse(name.Substring(0, digits), number) Then
+            Return -1
+        End If
+        Return number
     End Function
 
     ' Mise en place des anciens dictionnaires sans le dictionnaire créer par 1T
@@ -602,8 +625,8 @@ Friend Class AU3x6310
         Try
 
             ' Sorting by name makes renumbering depend on order: only entries that come after
-            ' the tool's dictionary entry are shifted down. The comparison is by string, not
-            ' by number.
+            ' the tool's dictionary entry are shifted down. The comparison is by leading
+            ' number, then by string.
             registryNewDictionnaries.Sort(AddressOf CompareRegistre)
 
             ' The key was emptied beforehand, so any entry that reaches Continue For is never
@@ -618,10 +641,10 @@ Friend Class AU3x6310
                         If item.Value.ToString.ToLower() = Resources.GetStringValue("Var_CustomDictionary").ToLower() Then
                             findCustomizedEntry = True
                             ' Caractéristique de l'entrée cree par 1T
-                            If Not Integer.TryParse(item.Name.Substring(0, 1), 0) Then
+                            If LeadingNumber(item.Name) < 0 Then
                                 Continue For
                             End If
-                            nameDictionnaryCustomizedIndex = CInt(item.Name.Substring(0, 1))
+                            nameDictionnaryCustomizedIndex = LeadingNumber(item.Name)
                             Continue For
                         ElseIf findCustomizedEntry = True Then
                             ' Maj du nom des entrées de dictionnaire
@@ -656,7 +679,7 @@ Friend Class AU3x6310
                     ' removed dictionary and are dropped. The others are renumbered like the
                     ' string entries, but only once the tool's entry has been seen.
                     Case Microsoft.Win32.RegistryValueKind.Binary
-                        If (Integer.TryParse(item.Name.Substring(0, 1), 0) AndAlso CInt(item.Name.Substring(0, 1)) = nameDictionnaryCustomizedIndex) Then
+                        If (LeadingNumber(item.Name) >= 0 AndAlso LeadingNumber(item.Name) = nameDictionnaryCustomizedIndex) Then
                             Continue For
                         Else
                             If findCustomizedEntry = True Then
@@ -732,6 +755,7 @@ Friend Class AU3x6310
             TraceHelp.FinTrace(Me.GetType.ToString, "HasWordsAdded")
             Return False
         Finally
+            If objStreamReader IsNot Nothing Then objStreamReader.Dispose()
             objStreamReader = Nothing
 
         End Try

@@ -604,7 +604,7 @@ Namespace My.Component
                 ' never reaches the outer handler and is not wrapped as an error.
                 Try
                     For numColumn As Integer = 1 To countColumn
-                        Column = document.Tables.Item(1).Columns.Item(numColumn)
+                        Column = document.Tables.Item(indexTable).Columns.Item(numColumn)
                     Next
                 Catch ex As Exception
                     TraceHelp.FinTrace(NameOf(PreTest), NameOf(structureTableOk), "ShowDialogAndStartAgain")

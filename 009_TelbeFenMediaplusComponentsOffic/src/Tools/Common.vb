@@ -162,12 +162,15 @@ Public Class Common
 
             Else
 
+                Dim lbUsed(list2.Count - 1) As Boolean
+
                 ' Parcours de list1
                 For i = 0 To list1.Count - 1
 
                     ' Parcours de list 2
                     For j As Integer = 0 To list2.Count - 1
-                        If list1.Item(i).ToString = list2.Item(j).ToString Then
+                        If Not lbUsed(j) AndAlso list1.Item(i).ToString = list2.Item(j).ToString Then
+                            lbUsed(j) = True
                             liNumChecked += 1
                             Exit For
                         End If

@@ -85,15 +85,17 @@ Public Class MyListOfString
                 Return Me.Equals(obj)
             Else
 
-                ' Order is ignored here. Each element of this list adds one when it appears
-                ' anywhere in the other list, and the lists are equal when that count matches the
+                ' Order is ignored here. Each element of this list adds one when it matches an
+                ' element of the other list not yet matched, and the lists are equal when that count matches the
                 ' other list's size. For example, {a,b} against {b,a} gives 2 of 2.
+                Dim used(otherList.Count - 1) As Boolean
                 For i As Integer = 0 To Me.Count - 1
 
                     For j As Integer = 0 To otherList.Count - 1
 
-                        If Me(i) = otherList(j) Then
+                        If Not used(j) AndAlso Me(i) = otherList(j) Then
 
+                            used(j) = True
                             nbEquals = nbEquals + 1
                             Exit For
 

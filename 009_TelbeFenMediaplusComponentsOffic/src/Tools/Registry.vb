@@ -344,8 +344,6 @@ Public Class Registry
 
                 Next
 
-                parentKey.Close()
-
             End If
 
             TraceHelp.FinTrace(Me.[GetType]().ToString(), "GetSubKey")
@@ -359,6 +357,10 @@ Public Class Registry
             TraceHelp.FinTrace(Me.[GetType]().ToString(), "GetSubKey")
 
             Return targetKey
+
+        Finally
+
+            If parentKey IsNot Nothing Then parentKey.Close()
 
         End Try
 

@@ -547,10 +547,14 @@ Friend Class AU4x8201
 
         TraceHelp.DebutTrace(MyBase.GetType().ToString, "TestComplete")
         ' The spelling language is restored first, before any early return, so every exit path
-        ' that gets this far puts the learner's language back.
+        ' that gets this far tries to put the learner's language back.
         Try
             'Remet la langue par defaut
-            My.Component.ApplicationManager.Application.SpellingOptions.DictLang = userDictLang
+            Try
+                My.Component.ApplicationManager.Application.SpellingOptions.DictLang = userDictLang
+            Catch oEx As Exception
+
+            End Try
 
             Dim oRs As ReadyState
             oRs = My.Component.TestComplete.CommonTasks(MyBase.Resources)

@@ -648,6 +648,7 @@ Friend Class AU4x8303
         Catch ex As Exception
             Dim newEx As WindowsApplicationException
             newEx = New WindowsApplicationException("Une erreur est survenue durant l'appel de la fonction IsCorrectRange de la classe : " & Me.GetType.ToString(), ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x8303_Test_Error
             Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "IsCorrectRange")
             Throw newEx

@@ -489,7 +489,7 @@ Friend Class AU4x8308
                 'Add cells contents
                 '================================================================
                 For Each itemC As Microsoft.Office.Interop.Excel.Range In wsSheet.Range(rangeName)
-                    arrFunctionList.Add(itemC.Value.ToString.ToLower)
+                    arrFunctionList.Add(Convert.ToString(itemC.Value).ToLower)
                 Next
 
             Else

@@ -471,6 +471,7 @@ Friend Class AU4x8408
                 ex)
             exception.ErrorNumber = enuExceptionNumber.AU4x8408_TestComplete_Error
             Trace.TraceError("Error : " & exception.ToString)
+            TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw exception
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
@@ -497,7 +498,6 @@ Friend Class AU4x8408
             warningMsgBoxContent.Buttons = MessageBoxButtons.OK
             warningMsgBoxContent.Icon = MessageBoxIcon.Exclamation
             series = chart.SeriesCollection(2)
-            TraceHelp.DebutTrace(Me.GetType.ToString, "DataLabel2OK")
             If series.HasDataLabels = False Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "DataLabel2OK", "ShowDialogAndStartAgain")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, warningMsgBoxContent)

@@ -510,6 +510,7 @@ Friend Class AU4x8412
 	''' <param name="chart"></param>
 	Private Function SourceChartOK(ByVal chart As Microsoft.Office.Interop.Excel.Chart) As Boolean
 		Dim clone As Microsoft.Office.Interop.Excel.Chart = Nothing
+		Dim worksheet As Microsoft.Office.Interop.Excel.Worksheet = Nothing
 
 		TraceHelp.DebutTrace(Me.GetType.ToString(), "SourceChartOK")
 
@@ -520,7 +521,7 @@ Friend Class AU4x8412
 				'------------------------------------------------------------------------------
 				'Création d'un nouveau chart
 				'------------------------------------------------------------------------------
-				Dim worksheet As Microsoft.Office.Interop.Excel.Worksheet = CType(p.ApplicationManager.Application.ActiveWorkbook.Sheets.Add(), Microsoft.Office.Interop.Excel.Worksheet)
+				worksheet = CType(p.ApplicationManager.Application.ActiveWorkbook.Sheets.Add(), Microsoft.Office.Interop.Excel.Worksheet)
 				' xlSheetVeryHidden keeps the scratch sheet out of the Unhide dialog, so the
 				' learner cannot reveal it through the normal interface.
 				worksheet.Visible = Microsoft.Office.Interop.Excel.XlSheetVisibility.xlSheetVeryHidden
@@ -552,6 +553,17 @@ Friend Class AU4x8412
 		Finally
 			' Cleared whether the check passes, fails or throws.
 			clone = Nothing
+			' The scratch sheet is removed so the workbook keeps its original sheets.
+			If worksheet IsNot Nothing Then
+				Dim displayAlerts As Boolean = p.ApplicationManager.Application.DisplayAlerts
+				Try
+					p.ApplicationManager.Application.DisplayAlerts = False
+					worksheet.Delete()
+				Finally
+					p.ApplicationManager.Application.DisplayAlerts = displayAlerts
+					worksheet = Nothing
+				End Try
+			End If
 		End Try
 
 		TraceHelp.FinTrace(Me.GetType.ToString(), "SourceChartOK", "True")

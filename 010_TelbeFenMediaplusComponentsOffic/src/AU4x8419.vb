@@ -343,6 +343,7 @@ Friend Class AU4x8419
             ' <-- Fin - Fin-de-bloc à compléter lorsque cette méthode est surchargée par la partie variable -->
 
         Catch ex As WindowsApplicationException
+            TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw
         Catch e As Exception
             Dim wae As New WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase de pré-test de la classe : ", Me.GetType.ToString), e)

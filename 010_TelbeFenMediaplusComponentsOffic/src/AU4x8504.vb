@@ -411,6 +411,9 @@ Friend Class AU4x8504
                       End If
                   Next
 
+              Else
+                  TraceHelp.FinTrace(Me.GetType.ToString, "IsCorrectOutline", "False")
+                  Return False
               End If
 
           Catch wae As WindowsApplicationException

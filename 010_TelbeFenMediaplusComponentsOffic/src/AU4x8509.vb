@@ -273,7 +273,7 @@ Friend Class AU4x8509
             End If
 
             'vérif bonne cellule observée
-            Dim watchTarget As String = CType(My.Component.ApplicationManager.Application.Watches(0).Source, Microsoft.Office.Interop.Excel.Range).Address()
+            Dim watchTarget As String = CType(My.Component.ApplicationManager.Application.Watches(1).Source, Microsoft.Office.Interop.Excel.Range).Address()
             ' Range.Address() with no arguments gives the absolute A1 form, so the target must
             ' be written with dollar signs.
             If watchTarget <> "$J$9" Then

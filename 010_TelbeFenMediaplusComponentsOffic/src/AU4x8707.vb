@@ -415,7 +415,7 @@ Friend Class AU4x8707
 
             ' The answer must be an array formula over the range. Ordinary formulas copied across
             ' pass the two loops above but fail here.
-            If Not CBool(xlRng.HasArray) Then
+            If Not (TypeOf xlRng.HasArray Is Boolean AndAlso CBool(xlRng.HasArray)) Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_C")

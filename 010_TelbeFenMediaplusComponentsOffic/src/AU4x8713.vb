@@ -402,7 +402,8 @@ Class AU4x8713
 
             If Not TypeOf workSheet.Range("D4").Value Is Double Or _
                 Not TypeOf workSheet.Range("D5").Value Is Double Or _
-                Not TypeOf workSheet.Range("D6").Value Is Double OrElse _
+                Not TypeOf workSheet.Range("D6").Value Is Double Or _
+                Not TypeOf workSheet.Range("D8").Value Is Double OrElse _
                 (Not System.Math.Round(CDbl(workSheet.Range("D8").Value), 2) = 600 Or _
                 Not System.Math.Round(CDbl(workSheet.Range("D4").Value), 2) = 116268.03 Or _
                 Not System.Math.Round(CDbl(workSheet.Range("D5").Value), 2) = 0.04 Or _

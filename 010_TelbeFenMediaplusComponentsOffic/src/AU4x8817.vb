@@ -500,10 +500,10 @@ Friend Class AU4x8817
         Dim prmiMainWindows As AutomationElementCollection = FindAll(AutomationElement.RootElement, ControlType.Window, "XLMAIN", Nothing, Nothing, True)
 
         For i As Int32 = 0 To prmiMainWindows.Count - 1
-            ' The caption may start with the file name or with the name minus ".xlsx".
+            ' The caption may start with the file name or with the name minus its extension.
             ' Example: "Ventes.xlsx" also matches a caption "Ventes - Excel". The first
             ' matching window wins, and Nothing is returned when none matches.
-            If prmiMainWindows(i).Current.Name.StartsWith(windowCaption) OrElse prmiMainWindows(i).Current.Name.StartsWith(windowCaption.Replace(".xlsx", "")) Then
+            If prmiMainWindows(i).Current.Name.StartsWith(windowCaption) OrElse prmiMainWindows(i).Current.Name.StartsWith(System.IO.Path.GetFileNameWithoutExtension(windowCaption)) Then
                 prmiMainWindowSearched = prmiMainWindows(i)
                 Exit For
             End If

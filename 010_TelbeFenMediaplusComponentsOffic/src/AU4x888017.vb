@@ -110,6 +110,7 @@ Friend Class AU4x888017
             Else
                 ' An early return hands the check's own state back to the caller and skips the
                 ' base PreInit.
+                TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return ctrlIniComp01
             End If
 

@@ -108,6 +108,7 @@ Friend Class AU4x888018
             Else
                 ' Returning early passes the failed check's state to the caller and skips the
                 ' base PreInit.
+                TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return ctrlIniComp01
             End If
 

@@ -66,6 +66,7 @@ Friend Class AU4x899010
             ' A non-Ok state is returned as it is. The container is not initialised and
             ' MyBase.PreInit is not called.
             If lReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                FinTrace(Me.GetType.ToString, "PreInit")
                 Return lReadyState
             Else
                 My.Component.ApplicationManager.InitHtmlContainer(Resources.Title)

@@ -54,6 +54,7 @@ Friend Class AU4x888007
             ' container is then never created and the base PreInit is not run. The container
             ' is created only after the check passes.
             If oResult.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return oResult
             End If
 

@@ -56,12 +56,12 @@ Public Class AccessibleDialog
 
     <DllImport("oleacc.dll", CharSet:=CharSet.Auto, SetLastError:=True)> _
     Private Shared Function GetStateText(ByVal lStateBit As UInteger, <Out()> _
-    ByVal lpszState As StringBuilder, ByVal cchState As Long) As Long
+    ByVal lpszState As StringBuilder, ByVal cchState As Integer) As Long
     End Function
 
     <DllImport("oleacc.dll", CharSet:=CharSet.Auto, SetLastError:=True)> _
     Private Shared Function GetRoleText(ByVal lRole As UInteger, <Out()> _
-    ByVal lpszRole As StringBuilder, ByVal cchRoleMax As Long) As Long
+    ByVal lpszRole As StringBuilder, ByVal cchRoleMax As Integer) As Long
     End Function
 
 #End Region
@@ -212,11 +212,11 @@ Public Class AccessibleDialog
                         '  L'objet accessible trouvé a t'il le nom recherché et dans quel état se trouve t'il?
                         If Not getAccStateText(Convert.ToUInt32(piAccessibleChildObject.accState(0))).Contains("invisible") And Not piAccessibleChildObject.accName(0) Is Nothing Then
 
-                            ' Both names are lowercased, and character code 146 is replaced by an
-                            ' apostrophe, so a name holding that character still matches a
+                            ' Both names are lowercased, and the typographic apostrophe (U+2019) is
+                            ' replaced by an apostrophe, so a name holding it still matches a
                             ' sNameChild written with "'". The role must also equal the French
                             ' label from getAccessibleRoleText.
-                            If piAccessibleChildObject.accName(0).ToLower().Replace(Convert.ToChar(146), "'") = sNameChild.ToLower And _
+                            If piAccessibleChildObject.accName(0).ToLower().Replace(ChrW(8217), "'") = sNameChild.ToLower And _
                             getAccessibleRoleText(eTypeControl).ToLower() = piChildRoleText.ToLower() Then
                                 piogetChildControl = piAccessibleChildObject
                                 TraceHelp.FinTrace(Me.[GetType]().ToString(), "getChildinList")
@@ -262,8 +262,8 @@ Public Class AccessibleDialog
         TraceHelp.DebutTrace(Me.[GetType]().ToString(), "getAccStateText")
         ' GetStateText turns one state bit into a label, so the combined values handled here are
         ' split into single bits and their labels joined with commas. For example, 131072 + 262144
-        ' + 1048576 = 1441792 gives three labels. Any other multi-bit value is passed whole in the
-        ' last branch.
+        ' + 1048576 = 1441792 gives three labels. Any other multi-bit value is split bit by bit in
+        ' the last branch.
         If (lState = (131072 + 262144 + 1048576)) Then
 
             GetStateText(1048576, bldState, nLength)
@@ -283,7 +283,17 @@ Public Class AccessibleDialog
             GetStateText(1, bldState5, nLength)
             Return bldState6.ToString() + "," + bldState5.ToString()
         Else
-            GetStateText(lState, bldState7, nLength)
+            If lState = 0 Then
+                GetStateText(lState, bldState7, nLength)
+            End If
+            For iBit As Integer = 0 To 31
+                If (lState And (1UI << iBit)) <> 0 Then
+                    bldState.Length = 0
+                    GetStateText(1UI << iBit, bldState, nLength)
+                    If bldState7.Length > 0 Then bldState7.Append(",")
+                    bldState7.Append(bldState.ToString())
+                End If
+            Next
             TraceHelp.FinTrace(Me.[GetType]().ToString(), "getAccStateText")
 
             Return bldState7.ToString()
@@ -622,7 +632,7 @@ Public Class AccessibleDialog
             Try
 
                 ' Non-COM entries are plain child ids. For these, the parent itself is returned
-                ' when accName(it) matches, using the loop index as the child id.
+                ' when the name read with that child id matches.
                 If Marshal.IsComObject(piChildsList(it)) Then
                     piAccessibleObject = DirectCast(piChildsList(it), IAccessible)
                     ' The comparison is exact and case-sensitive, with no role or visibility test,
@@ -644,7 +654,7 @@ Public Class AccessibleDialog
                         End If
                     End If
                 Else
-                    If parent.accName(it) = sName Then
+                    If parent.accName(piChildsList(it)) = sName Then
                         TraceHelp.FinTrace(Me.[GetType]().ToString(), "FindAccessibleItem")
 
                         Return parent

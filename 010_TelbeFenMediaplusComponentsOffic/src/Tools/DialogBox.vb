@@ -203,12 +203,12 @@ Namespace Tools
                 If IsWindowVisible(hwnd) Then
 
                     ' 4) Récupération du title de la window selon son handle
-                    strControlTitle = GetText(hwnd).ToLower().Trim().Replace(Convert.ToChar(146), Convert.ToChar(39)).Replace(Convert.ToChar(160), Convert.ToChar(32))
+                    strControlTitle = GetText(hwnd).ToLower().Trim().Replace(Convert.ToChar(146), Convert.ToChar(39)).Replace(ChrW(&H2019), Convert.ToChar(39)).Replace(Convert.ToChar(160), Convert.ToChar(32))
 
-                    ' Untitled windows are skipped. The title is normalized: character 146 becomes
-                    ' an apostrophe and 160 (non-breaking space) becomes a plain space. The search
-                    ' string is only lowered and trimmed, so it must use the plain characters to
-                    ' match.
+                    ' Untitled windows are skipped. The title is normalized: character 146 and the
+                    ' typographic apostrophe (U+2019) become an apostrophe and 160 (non-breaking
+                    ' space) becomes a plain space. The search string is only lowered and trimmed,
+                    ' so it must use the plain characters to match.
                     If strControlTitle <> "" Then
 
                         ' 5) Vérification si le titre de la window contient
@@ -845,7 +845,7 @@ Namespace Tools
             End If
 
             'Actualiser la window
-            SendMessage(parentHandle, 4100, New IntPtr(0), New IntPtr(0))
+            SendMessageTimeout(parentHandle, 4100, New IntPtr(0), Nothing, 2UI, 1000UI, IntPtr.Zero)
             ' Récupéer le handle de la fenêtre enfant
             Dim retW As IntPtr = GetWindow(parentHandle, DialogBox.enuWindowCommand.GW_CHILD)
 
@@ -854,7 +854,7 @@ Namespace Tools
             Do While retW.ToInt32() <> 0
 
                 'Actualiser la window
-                SendMessage(retW, 4100, New IntPtr(0), New IntPtr(0))
+                SendMessageTimeout(retW, 4100, New IntPtr(0), Nothing, 2UI, 1000UI, IntPtr.Zero)
 
                 ' Récupèrer le title de chaque enfant
                 Dim strText As String = GetText(retW).ToLower().Trim().Replace(Convert.ToChar(146), Convert.ToChar(39)).Replace(Convert.ToChar(160), Convert.ToChar(32))
@@ -1109,7 +1109,7 @@ Namespace Tools
 
             Minimize = &H20000000          'Hex   20000000
             Maximize = &H10000000          'Hex   10000000
-            Dialog = &H4000000           'Hex   04000000
+            Dialog = &H400000           'Hex   00400000
 
             'etc ...
         End Enum

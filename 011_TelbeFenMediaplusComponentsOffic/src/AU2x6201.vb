@@ -569,6 +569,7 @@ Friend Class AU2x6201
                 If StateResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim closeResult = TestComplete2.CloseAllFilesInJalralorFolders(Paths(MyBase.Resources), Paths.TemplateFolder(MyBase.Resources), MyBase.Resources)
                     If closeResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        TestComplete2.RestoreParamApplication(Me.userParameters)
                         Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return closeResult
                     End If

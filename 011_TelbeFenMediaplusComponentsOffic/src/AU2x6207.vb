@@ -435,7 +435,7 @@ Friend Class AU2x6207
 
 
             'Test si le 9ème palragraphe possède 1 ligne
-            If ((numlineOther <> 1) And slideTextFrame.TextRange.Paragraphs(9).Lines(1).Length = 1) Then
+            If ((numlineOther <> 1) And slideTextFrame.TextRange.Paragraphs(9).Lines(numlineOther).Length = 1) Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_A")
 

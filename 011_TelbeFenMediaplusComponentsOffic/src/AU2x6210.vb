@@ -206,7 +206,7 @@ Class AU2x6210
             My.Component.InitComplete.TagShapes(presentation, 2, False)
             shapeCount = tagHelper.TagDesignSM(presentation, 0)
 
-            customLayout = commonHelper.GetMasterCustomLayout(presentation.Slides(3).CustomLayout.Name, presentation, 1)
+            customLayout = commonHelper.GetMasterCustomLayout(presentation.Slides(2).CustomLayout.Name, presentation, 1)
             shapelayout = tagHelper.TagSlideMasterLayout(customLayout)
 
             ' Baseline indents, taken before the trainee edits, for the exact comparison in

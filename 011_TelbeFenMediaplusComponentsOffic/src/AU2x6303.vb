@@ -380,11 +380,11 @@ Friend Class AU2x6303
                 ' states go straight to restoring the application settings.
                 If loError.ReadyState = EnuRes.None Then
                     'Fermer les fichiers ouverts durant le test
-                    loError = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If Not loError.ReadyState = EnuRes.OK Then
+                    Dim loCloseError As ERR = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
+                    If Not loCloseError.ReadyState = EnuRes.OK Then
                         My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
-                        Return loError
+                        Return loCloseError
                     End If
                 End If
 

@@ -372,7 +372,7 @@ Friend Class AU2x6309
             myShape = returnShape.ShapeIndex
 
             'Règle 1 (la forme groupée sélectionnée doit avoir un contour visible)
-            If presentation.Slides(2).Shapes(myShape).Line.Transparency = 1 Then
+            If presentation.Slides(2).Shapes(myShape).Line.Visible = Microsoft.Office.Core.MsoTriState.msoFalse OrElse presentation.Slides(2).Shapes(myShape).Line.Transparency = 1 Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_A")
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_A")

@@ -174,6 +174,8 @@ Class AU2x6316
     ' ****************************************************************************
     Public Overrides Function InitComplete() As AssignedUnit.ReadyState
 
+        DebutTrace(Me.GetType.ToString, "InitComplete")
+
         Try
             My.Component.InitComplete.CommonTasks(Presentation)
 

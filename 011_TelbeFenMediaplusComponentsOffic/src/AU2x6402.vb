@@ -318,9 +318,9 @@ Friend Class AU2x6402
                     Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
 
-                ' The Identite tag is compared only when exactly one shape is selected. The
+                ' Only one shape may be selected, and its Identite tag is read only then. The
                 ' expected value must match the one passed to ObjectDeletedOrAdded in PreTest.
-                If (My.Component.ApplicationManager.Application.ActiveWindow.Selection.ShapeRange.Count = 1 AndAlso My.Component.ApplicationManager.Application.ActiveWindow.Selection.ShapeRange.Tags("Identite") <> "JALRALOR2") Then
+                If (My.Component.ApplicationManager.Application.ActiveWindow.Selection.ShapeRange.Count <> 1 OrElse My.Component.ApplicationManager.Application.ActiveWindow.Selection.ShapeRange.Tags("Identite") <> "JALRALOR2") Then
                     result.Score = 0
                     result.Message = Resources.GetStringValue("Html_Response_A")
                     Tracehelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_A")

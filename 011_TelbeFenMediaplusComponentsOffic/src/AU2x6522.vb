@@ -558,7 +558,7 @@ Friend Class AU2x6522
         Dim iCpt3 As Integer = 0
         Tools.Tracehelp.DebutTrace(Me.GetType().ToString(), "CorrectSlides")
         Try
-            For iCpt1 = 1 To vTab.Length - 1
+            For iCpt1 = LBound(vTab) To UBound(vTab)
                 ' Each lookup goes through FindBySlideID. Any exception it raises reaches the
                 ' general Catch and is wrapped with the CorrectSlides error number.
                 If presentation.Slides.FindBySlideID(CType(vTab(iCpt1), Integer)).SlideNumber = 1 Or presentation.Slides.FindBySlideID(CType(vTab(iCpt1), Integer)).SlideNumber = 2 Or presentation.Slides.FindBySlideID(CType(vTab(iCpt1), Integer)).SlideNumber = 5 Or presentation.Slides.FindBySlideID(CType(vTab(iCpt1), Integer)).SlideNumber = 7 Then

@@ -305,6 +305,10 @@ Friend Class AU2x6605
             End If
 
             psActivePresentation = pobjDocW2.Caption
+            If doubleinstancehid = True Then
+                pobjDocW2.Close()
+                pobjDocW2 = Nothing
+            End If
             ' Only a presentation opened by this method is closed; one the learner already had
             ' open stays open for the closing phase. The tag count and caption are read first
             ' because pobjPres cannot be used after Close.

@@ -398,13 +398,11 @@ Friend Class AU2x6610
             My.Component.TestComplete.RestoreParamPresentation(Me.userParameters)
 
             My.Component.TestComplete.CloseWorkingFile(Me.Resources, 1)
+            My.Component.TestComplete.RestoreParamApplication(Me.userParameters)
             readystate = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
 
-            If (readystate.ReadyState <> 1) Then
-                Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
-            End If
-            ' The state from CloseOtherFiles is returned whether or not it is 1. The trace is
-            ' closed here only when it differs from 1.
+            Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
+            ' The state from CloseOtherFiles is returned whether or not it is 1.
             Return readystate
 
         Catch ex As WindowsApplicationException

@@ -55,7 +55,7 @@ Friend Class AU2x699005
         AU2x699005_Init_Error = 22493243
         AU2x699005_InitComplete_Error = 22493244
         AU2x699005_PreTest_Error = 22493245
-        AU2x699005_Test_Error = 22493256
+        AU2x699005_Test_Error = 22493246
         AU2x699005_TestComplete_Error = 22493247
     End Enum
 #End Region

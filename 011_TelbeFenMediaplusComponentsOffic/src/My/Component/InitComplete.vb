@@ -116,7 +116,7 @@ Namespace My.Component
             With docWin
                 .ViewType = iView
                 .View.GotoSlide(iNumActiveSlide)
-                If bZoom Then .View.ZoomToFit = MsoTriState.msoCTrue
+                If bZoom Then .View.ZoomToFit = MsoTriState.msoTrue
             End With
             docWin = Nothing
             Tools.Tracehelp.FinTrace("Initcomplete", "ActiveSlide")

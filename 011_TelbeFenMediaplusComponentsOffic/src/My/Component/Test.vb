@@ -9,7 +9,7 @@ Friend NotInheritable Class Test
     Friend Shared Function HtmlEncode(ByVal text As String) As String
         Dim sb As New StringBuilder()
         For Each ch As Char In text
-            If Asc(ch) > 127 Then
+            If Convert.ToInt32(ch) > 127 Then
                 ' Writes the UTF-16 code unit, so "é" becomes "&#233;".
                 sb.Append(String.Format("&#{0};", Convert.ToInt32(ch)))
             Else

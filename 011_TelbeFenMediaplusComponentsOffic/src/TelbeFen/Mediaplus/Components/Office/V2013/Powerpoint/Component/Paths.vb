@@ -117,6 +117,7 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.Component
                 ' name is still empty, the result is PersonalFolder itself.
                 CustomTemplatesPath = Path.GetFullPath(Path.Combine(PersonalFolder, _customOfficeTemplatesFolderName))
             End If
+            If Not regKey Is Nothing Then regKey.Close()
         End Sub
 
         ''' <summary>
@@ -131,6 +132,10 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.Component
             'Récupération de la base de registre par rapport à l'application lancée
             Tools.Tracehelp.DebutTrace("Paths", "ReturnTemplatePath")
             regKey = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\15.0\Common\General", False)
+            If regKey Is Nothing Then
+                Tools.Tracehelp.FinTrace("Paths", "ReturnTemplatePath")
+                Exit Sub
+            End If
             'recupere le dossier "Advanced personnalization templates"
             If regKey.GetValue("UserTemplates") Is Nothing Then
                 ' Without UserTemplates, the relative Templates value is placed under
@@ -141,6 +146,7 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.Component
             Else
                 appDataTemplates = regKey.GetValue("UserTemplates").ToString
             End If
+            regKey.Close()
             Tools.Tracehelp.FinTrace("Paths", "ReturnTemplatePath")
         End Sub
 
@@ -312,8 +318,10 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.Component
                             subkey.Close()
                             Exit For
                         End If
+                        If Not subkey Is Nothing Then subkey.Close()
 
                     Next
+                    regkey.Close()
                 Else
                     Return Nothing
                 End If
@@ -335,10 +343,14 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.Component
                                 For Each subKeyNameService As String In subkey.GetSubKeyNames()
                                     regkeyIdentity = subkey.OpenSubKey(subKeyNameService)
                                     If Not regkeyIdentity Is Nothing Then
-                                        If Not regkeyIdentity.GetValue("ServiceUserId") Is Nothing AndAlso regkeyIdentity.GetValue("ServiceUserId").ToString.ToLower = ServiceUserId Then
+                                        If Not regkeyIdentity.GetValue("ServiceUserId") Is Nothing AndAlso regkeyIdentity.GetValue("ServiceUserId").ToString.ToLower = ServiceUserId.ToLower Then
 
                                             If Not regkeyIdentity.GetValue("ConnectionUrl") Is Nothing Then
-                                                Return regkeyIdentity.GetValue("ConnectionUrl").ToString
+                                                Dim connectionUrl As String = regkeyIdentity.GetValue("ConnectionUrl").ToString
+                                                regkeyIdentity.Close()
+                                                subkey.Close()
+                                                regkey.Close()
+                                                Return connectionUrl
                                             End If
 
                                         End If
@@ -375,6 +387,7 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.Component
 
                 If Not regkey.GetValue("LocalSyncClientDiskLocation") Is Nothing Then 'nouveau SkyDrive
                     skyDrivePath = DirectCast(regkey.GetValue("LocalSyncClientDiskLocation"), String())(0).ToString
+                    regkey.Close()
 
                 Else
                     regkey.Close()
@@ -385,8 +398,10 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.Component
 
                         ' The older client's folder is returned at once, without the process and
                         ' lock-file checks below.
+                        regkey.Close()
                         Return skyDrivePath
                     End If
+                    If Not regkey Is Nothing Then regkey.Close()
 
                 End If
 

@@ -166,7 +166,7 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint
         Protected Overrides Sub ResumeApplicationLayout()
             Tracehelp.DebutTrace(Me.GetType.ToString, "ResumeApplicationLayout")
             Try
-            Catch ex As Exception
+            Finally
                 Tracehelp.FinTrace(Me.GetType.ToString, "ResumeApplicationLayout")
             End Try
 
@@ -179,7 +179,7 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint
         Protected Overrides Sub SuspendApplicationLayout()
             Tracehelp.DebutTrace(Me.GetType.ToString, "SuspendApplicationLayout")
             Try
-            Catch ex As Exception
+            Finally
                 Tracehelp.FinTrace(Me.GetType.ToString, "SuspendApplicationLayout")
             End Try
 

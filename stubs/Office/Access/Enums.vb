@@ -85,6 +85,7 @@ Namespace Global.Microsoft.Office.Interop.Access
     Public Enum AcObjState
         acObjStateOpen = 1
         acObjStateDirty = 2
+        acObjStateNew = 4
     End Enum
 
     Public Enum AcSearchDirection

@@ -12,7 +12,7 @@ Namespace Tools
             ' Forms only holds open forms, so nameForm must name a form that is open.
             For i As Integer = 0 To My.Component.ApplicationManager.Application.Forms(nameForm).Controls.Count - 1
                 ctrl = My.Component.ApplicationManager.Application.Forms(nameForm).Controls(i)
-                lstRes.Add(New String() {ctrl.Name, ctrl.GetType().Name})
+                lstRes.Add(New String() {ctrl.Name, Microsoft.VisualBasic.Information.TypeName(ctrl)})
             Next
 
             TraceHelp.FinTrace("MyForm", "GetControlNameType")
@@ -36,7 +36,7 @@ Namespace Tools
                     subFormFound = True
                     For i_ctrl As Integer = 0 To My.Component.ApplicationManager.Application.Forms(i).Controls.Count - 1
                         ctrl = My.Component.ApplicationManager.Application.Forms(i).Controls(i_ctrl)
-                        lstRes.Add(New String() {ctrl.Name, ctrl.GetType().Name})
+                        lstRes.Add(New String() {ctrl.Name, Microsoft.VisualBasic.Information.TypeName(ctrl)})
                     Next
                 End If
             Next
@@ -56,7 +56,7 @@ Namespace Tools
                             If (formSubForm IsNot Nothing) Then
                                 For i_ctrl As Integer = 0 To formSubForm.Controls.Count - 1
                                     ctrl = formSubForm.Controls(i_ctrl)
-                                    lstRes.Add(New String() {ctrl.Name, ctrl.GetType().Name})
+                                    lstRes.Add(New String() {ctrl.Name, Microsoft.VisualBasic.Information.TypeName(ctrl)})
                                 Next
                             End If
                         End If
@@ -129,7 +129,7 @@ Namespace Tools
         End Function
 
         Public Function FindControlNameType(Form As Microsoft.Office.Interop.Access.Form, NameControl As String, Typecontrol As Microsoft.Office.Interop.Access.AcControlType) As Boolean
-            TraceHelp.FinTrace("MyForm", "FindControlNameType")
+            TraceHelp.DebutTrace("MyForm", "FindControlNameType")
             Try
 
                 For i As Integer = 0 To Form.Controls.Count - 1
@@ -144,6 +144,7 @@ Namespace Tools
                 TraceHelp.FinTrace("MyForm", "FindControlNameType")
                 Return False
             End Try
+            TraceHelp.FinTrace("MyForm", "FindControlNameType")
             Return False
         End Function
 

@@ -37,7 +37,7 @@ Public Class MyListOfString
 
     ''' <summary>
     ''' Sort = True means order matters and defers to Equals(obj). False counts the items of this
-    ''' list that occur anywhere in obj.
+    ''' list that occur in obj, each item of obj matched at most once.
     ''' </summary>
     Public Overloads Function Equals(ByVal obj As Object, ByVal Sort As Boolean) As Boolean
         Dim CountEquals As Integer = 0
@@ -56,13 +56,14 @@ Public Class MyListOfString
                 TraceHelp.FinTrace(Me.GetType.ToString, "Equals")
                 Return Equals(obj)
             Else
+                Dim rest As New List(Of String)(MyListOfString_Compare)
                 For i As Integer = 0 To Me.Count - 1
-                    For j As Integer = 0 To MyListOfString_Compare.Count - 1
-                        If Me.Item(i) = MyListOfString_Compare.Item(j) Then
+                    For j As Integer = 0 To rest.Count - 1
+                        If Me.Item(i) = rest.Item(j) Then
                             CountEquals += 1
-                            ' Each item here counts at most once, so CountEquals never exceeds
-                            ' Count. Duplicates are not matched one to one: {"a","a"} against
-                            ' {"a","b"} still gives 2 and returns True.
+                            ' Each item of obj is matched once: {"a","a"} against {"a","b"}
+                            ' gives 1 and returns False.
+                            rest.RemoveAt(j)
                             Exit For
                         End If
                     Next

@@ -178,8 +178,10 @@ Public Class Paths
                             subKey.Close()
                             Exit For
                         End If
+                        subKey.Close()
                     End If
                 Next
+                actualKey.Close()
             Else
                 Return Nothing
             End If
@@ -200,12 +202,15 @@ Public Class Paths
                                 If Not subKey Is Nothing Then
                                     'Si l'ID de ProviderId est une donnée du Registry
                                     If Not subKey.GetValue("ServiceUserId") Is Nothing Then
-                                        ' Only the registry value is lower-cased, so a match needs
-                                        ' providerId to be stored in lower case.
-                                        If subKey.GetValue("ServiceUserId").ToString.ToLower = providerId Then
+                                        ' Both values are lower-cased, so the match ignores case.
+                                        If subKey.GetValue("ServiceUserId").ToString.ToLower = providerId.ToLower Then
                                             'Si la clé ConnectionUrl est une donnée du Registry
                                             If Not subKey.GetValue("ConnectionUrl") Is Nothing Then
-                                                Return subKey.GetValue("ConnectionUrl").ToString
+                                                Dim connectionUrl As String = subKey.GetValue("ConnectionUrl").ToString
+                                                subKey.Close()
+                                                parentSubKey.Close()
+                                                actualKey.Close()
+                                                Return connectionUrl
                                             End If
                                         End If
                                     End If
@@ -217,6 +222,7 @@ Public Class Paths
                         End If
                     Next
 
+                    actualKey.Close()
                     Return Nothing
                 Else
                     Return Nothing
@@ -241,6 +247,7 @@ Public Class Paths
             If Not tmpKey.GetValue("LocalSyncClientDiskLocation") Is Nothing Then
                 ' Read as a string array, and only the first location is used.
                 result = CType(tmpKey.GetValue("LocalSyncClientDiskLocation"), String())(0).ToString
+                tmpKey.Close()
             Else
                 tmpKey.Close()
 
@@ -249,8 +256,10 @@ Public Class Paths
                 If Not tmpKey Is Nothing Then
                     If Not tmpKey.GetValue("UserFolder") Is Nothing Then
                         result = tmpKey.GetValue("UserFolder").ToString
+                        tmpKey.Close()
                         Return result
                     End If
+                    tmpKey.Close()
                 End If
             End If
 

@@ -392,14 +392,13 @@ Friend Class AU1x8205
 			' only that position. If the piece is a mask placeholder such as 9 or 0, those
 			' change too. For example, with the piece "/" and the separator ".", "99/99/0000"
 			' becomes "99.99.0000".
-			tmpVal2 = dateField.Properties(propIndex).Value.ToString.Replace(commonTools.safeSubstring(dateField.Properties(propIndex).Value.ToString, 5, 1), System.Globalization.CultureInfo.CurrentCulture.DateTimeFormat.DateSeparator)
+			tmpVal2 = value.Replace(commonTools.safeSubstring(dateField.Properties(propIndex).Value.ToString, 5, 1), System.Globalization.CultureInfo.CurrentCulture.DateTimeFormat.DateSeparator)
 
 			tmpVal = dateField.Properties(propIndex).Value.ToString.Replace(commonTools.safeSubstring(dateField.Properties(propIndex).Value.ToString, 4, 1), System.Globalization.CultureInfo.CurrentCulture.DateTimeFormat.DateSeparator)
-			' This overwrites the previous line's result, so only the piece taken at 7 takes
-			' part in the comparison below. The replacement separator comes from the thread's
-			' CurrentCulture, not from curCulture, so the two can disagree when the thread
-			' culture differs from the user locale.
-			tmpVal = dateField.Properties(propIndex).Value.ToString.Replace(commonTools.safeSubstring(dateField.Properties(propIndex).Value.ToString, 7, 1), System.Globalization.CultureInfo.CurrentCulture.DateTimeFormat.DateSeparator)
+			' The replacement separator comes from the thread's CurrentCulture, not from
+			' curCulture, so the two can disagree when the thread culture differs from the
+			' user locale.
+			tmpVal = tmpVal.Replace(commonTools.safeSubstring(dateField.Properties(propIndex).Value.ToString, 7, 1), System.Globalization.CultureInfo.CurrentCulture.DateTimeFormat.DateSeparator)
 			'seems long, and maybe the protection is weeker, but we test both characters at a postion and change them at the same time
 			If tmpVal2 <> curCulture.GetLocaleMask() And tmpVal <> curCulture.GetLocaleMask() Then
 				result.Message = My.Component.Resources.AUResources.GetStringValue("Html_Response_C")

@@ -537,11 +537,10 @@ Friend Class AU1x8408
                 End If
             Next
         Catch ex As System.Exception
-            ' Any error while walking the controls returns 0, so Test reports the "no combo
-            ' box" message even if combo boxes are present. listCombo and hasLabelCorrect may
-            ' already have been changed at that point.
-            TraceHelp.FinTrace(Me.GetType.ToString, "countComboBox", "0")
-            Return 0
+            ' Any error while walking the controls is passed on to the caller. listCombo and
+            ' hasLabelCorrect may already have been changed at that point.
+            TraceHelp.FinTrace(Me.GetType.ToString, "countComboBox")
+            Throw
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "countComboBox", nbr.ToString())
         Return nbr

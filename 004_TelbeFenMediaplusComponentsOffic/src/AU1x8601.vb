@@ -288,7 +288,9 @@ Friend Class AU1x8601
             End If
 
             'Vérifie que la requete est bien ouverte
-            If CInt(My.Component.ApplicationManager.Application.SysCmd(Microsoft.Office.Interop.Access.AcSysCmdAction.acSysCmdGetObjectState, My.Component.ApplicationManager.Application.CurrentObjectType, My.Component.ApplicationManager.Application.CurrentObjectName)) = 0 Then
+            Dim objectState As Integer = CInt(My.Component.ApplicationManager.Application.SysCmd(Microsoft.Office.Interop.Access.AcSysCmdAction.acSysCmdGetObjectState, My.Component.ApplicationManager.Application.CurrentObjectType, My.Component.ApplicationManager.Application.CurrentObjectName))
+            ' A new query that was never saved has the acObjStateNew bit.
+            If objectState = 0 OrElse (objectState And CInt(Microsoft.Office.Interop.Access.AcObjState.acObjStateNew)) <> 0 Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)

@@ -173,9 +173,9 @@ Namespace Tools
             ListSortFields.AddRange(SortFields.Split(","))
 
             For Each SQLSort In ListSortFields
-                ' Any " desc" in the item marks it descending and is removed from the name.
-                If SQLSort.Contains(" desc") Then
-                    ListSQLSorts.Add({SQLSort.Replace(" desc", "").Trim, "desc"})
+                ' A trailing " desc" marks the item descending and is removed from the name.
+                If System.Text.RegularExpressions.Regex.IsMatch(SQLSort.Trim, " desc$") Then
+                    ListSQLSorts.Add({System.Text.RegularExpressions.Regex.Replace(SQLSort.Trim, " desc$", ""), "desc"})
                 Else
                     ListSQLSorts.Add({System.Text.RegularExpressions.Regex.Replace(SQLSort.Trim, " asc$", ""), "asc"})
                 End If

@@ -131,7 +131,7 @@ Public Class MyQuery
     End Function
 
     Public Function getSorts(ByVal Query As QueryDef) As List(Of String())
-        ' Each entry is {name, "asc" or "desc"}, and a field without " desc" counts as ascending.
+        ' Each entry is {name, "asc" or "desc"}, and a field without a trailing " desc" counts as ascending.
         ' Without ORDER BY, Split still yields one empty item, giving {"", "asc"}.
         Dim ListeSorts As New List(Of String())
         ' Sort format:
@@ -140,8 +140,8 @@ Public Class MyQuery
         Dim ListeSortsName As New List(Of String)
         ListeSortsName.AddRange(Sort.Split(","c))
         For Each NomChamp As String In ListeSortsName
-            If NomChamp.Contains(" desc") Then
-                ListeSorts.Add(New String() {NomChamp.Replace(" desc", "").Trim, "desc"})
+            If System.Text.RegularExpressions.Regex.IsMatch(NomChamp.Trim, " desc$") Then
+                ListeSorts.Add(New String() {System.Text.RegularExpressions.Regex.Replace(NomChamp.Trim, " desc$", ""), "desc"})
             Else
                 ListeSorts.Add(New String() {System.Text.RegularExpressions.Regex.Replace(NomChamp.Trim, " asc$", ""), "asc"})
             End If

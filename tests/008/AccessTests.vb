@@ -250,6 +250,26 @@ Public Class AccessTests
         Assert.Equal(100, run.LastResult.Score)
     End Sub
 
+    <Fact>
+    Public Sub GroupQueryAU_PreTestCanBeRetriedAfterItsWarning()
+        run.SetStrings("AU1x6611", "File_SourceName_1", DatabaseName, "File_DestinationName_1", DatabaseName,
+                       "JalralorExercise_Folder", ExerciseFolder, "MessageBox_Title_Warning", "Attention",
+                       "var_tableClients_Name", "T1", "var_queryCompteDept_Name", "R_Compte", "Html_Response_A", "Regroupez",
+                       "General_Message_B", "Ouvrez #1", "General_Message_J", "Ouvrez #1", "General_Message_Q", "Ouvrez #1", "General_Message_U", "Ouvrez #1")
+        Using connection As New SqliteConnection("Data Source=" & Path.Combine(run.SourceFolder, DatabaseName) & ";Version=3")
+            connection.Open()
+            Execute(connection, "INSERT INTO MSysObjects (Type, Name, Definition, Flags) VALUES (1, 'R_Compte', 'SELECT Nom FROM T1;', 0)")
+        End Using
+        Dim manager = Start("1x6611")
+        ' The learner closes the query that the exercise opened, is asked to open it, and opens it.
+        Access.DoCmd.Close(AcObjectType.acQuery, "R_Compte")
+        Assert.False(manager.TestCurrentAU())
+        Assert.Contains("Message [Attention] Ouvrez R_Compte", run.Output.ToString())
+        Access.DoCmd.OpenQuery("R_Compte", AcView.acViewDesign)
+        Assert.True(manager.TestCurrentAU(), run.Output.ToString())
+        Assert.Equal("Regroupez", run.LastResult.Message)
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         run.Dispose()
         For Each left As ApplicationClass In ApplicationClass.Running

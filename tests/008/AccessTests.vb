@@ -21,7 +21,7 @@ Public Class AccessTests
         ' Access 2013 has run once for the user: its first-run key is there.
         Registry.CurrentUser.CreateSubKey("Software\Microsoft\Office\15.0\Access").Close()
         run.SetStrings("Component", "General_Message_AL", "Access est occupé", "MessageBox_Title_Warning", "Attention",
-                       "Html_WellDone_AnimComp", "Bravo !", "Html_Response_A_AnimComp", "Pas encore")
+                       "Html_WellDone_AnimComp", "Bravo !", "Html_Response_A_AnimComp", "Pas encore", "var_TableSelected", "T1")
         run.SetStrings("AU1x6101", "File_SourceName_1", DatabaseName, "File_DestinationName_1", DatabaseName,
                        "JalralorExercise_Folder", ExerciseFolder, "HtmlWellDone", "Bien joué",
                        "Html_Response_A", "Ouvrez la base", "Html_Response_B", "Ce n'est pas la bonne base",
@@ -268,6 +268,22 @@ Public Class AccessTests
         Access.DoCmd.OpenQuery("R_Compte", AcView.acViewDesign)
         Assert.True(manager.TestCurrentAU(), run.Output.ToString())
         Assert.Equal("Regroupez", run.LastResult.Message)
+    End Sub
+
+    <Fact>
+    Public Sub TableAU_WantsTheKeyFieldAloneAsPrimaryKey()
+        run.SetStrings("AU1x6201", "File_SourceName_1", DatabaseName, "File_DestinationName_1", DatabaseName,
+                       "JalralorExercise_Folder", ExerciseFolder, "HtmlWellDone", "Bien joué", "var_tableCommandes_Name", "Commandes",
+                       "var_FieldNumCom_Name", "NumCom", "var_FieldDateCom_Name", "DateCom", "Html_Response_E", "La clé est NumCom seul")
+        ' The learner's table: both fields, and a primary key of both.
+        Using connection As New SqliteConnection("Data Source=" & Path.Combine(run.SourceFolder, DatabaseName) & ";Version=3")
+            connection.Open()
+            Execute(connection, "CREATE TABLE Commandes (NumCom LONG, DateCom DATETIME, PRIMARY KEY (NumCom, DateCom))")
+        End Using
+        Dim manager = Start("1x6201")
+        Assert.True(manager.TestCurrentAU(), run.Output.ToString())
+        Assert.Equal(0, run.LastResult.Score)
+        Assert.Equal("La clé est NumCom seul", run.LastResult.Message)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose

@@ -85,6 +85,7 @@ Friend Class AU1x6117
             Dim state As ReadyState = My.Component.PreInit.initAU(Resources)
 
             If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then
+                Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return state
             End If
 

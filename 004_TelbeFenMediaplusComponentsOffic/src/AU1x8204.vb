@@ -62,6 +62,7 @@ Friend Class AU1x8204
         Try
             Dim initAUresult As AssignedUnit.ReadyState = My.Component.PreInit.initAU(Resources)
             If Not initAUresult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return initAUresult
             End If
 

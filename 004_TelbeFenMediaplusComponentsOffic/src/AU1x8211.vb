@@ -54,6 +54,7 @@ Class AU1x8211
             'Initialize ressource manager and global constant
             oReadyState = My.Component.PreInit.initAU(Resources)
             If oReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return oReadyState
             End If
             'Test if the application is accessible

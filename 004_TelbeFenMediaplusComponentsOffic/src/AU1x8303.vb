@@ -102,6 +102,7 @@ Friend Class AU1x8303
             'pre-initialisation
             Dim RS As AssignedUnit.ReadyState = My.Component.PreInit.initAU(Resources)
             If RS.ReadyState <> 1 Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return RS
             End If
 

@@ -122,6 +122,7 @@ Friend Class AU1x8609
             '*************************************************
             previousState = My.Component.PreInit.initAU(Resources)
             If previousState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return previousState
             End If
 

@@ -56,6 +56,7 @@ Friend Class AU1x8203
             ' This must succeed first, because it sets up the working folder and resources
             ' used by every later step.
             If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return readyState
             End If
 

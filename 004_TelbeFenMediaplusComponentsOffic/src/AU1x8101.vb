@@ -67,6 +67,7 @@ Friend Class AU1x8101
                'Initialisation
                rs = My.Component.PreInit.initAU(Resources)
                If rs.ReadyState <> ocpp.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                   TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                    Return rs
                End If
 

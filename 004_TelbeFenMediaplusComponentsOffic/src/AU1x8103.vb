@@ -75,7 +75,10 @@ Friend Class AU1x8103
 
             oReadyState = My.Component.PreInit.initAU(Me.Resources)
 
-            If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return oReadyState
+            If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
+                Return oReadyState
+            End If
 
             ' Only a valid application reaches the steps below. They empty the working folder
             ' and save the settings that TestComplete later restores.

@@ -71,6 +71,7 @@ Friend Class AU1x8104
             Dim OpRes As ReadyState
             OpRes = My.Component.PreInit.initAU(Resources)
             If OpRes.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return OpRes
             End If
             OpRes = My.Component.PreInit.IsValidApplication()

@@ -67,6 +67,7 @@ Class AU1x8105
             ' initAU has to run first. Everything after it, including the application check,
             ' relies on the resources it prepares.
             If oStateReadyContext.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return oStateReadyContext
             End If
 

@@ -72,6 +72,7 @@ Friend Class AU1x8106
         Try
             Dim myReadyState As AssignedUnit.ReadyState = My.Component.PreInit.initAU(Resources)
             If (myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
+                TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return myReadyState
             End If
 

@@ -59,7 +59,10 @@ Friend Class AU1x8107
             ' Init resources
             Dim readyState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.PreInit.initAU(Resources)
             ' A non-Ok state from resource loading is passed back to the caller as is.
-            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return readyState
+            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
+                Return readyState
+            End If
 
             ' Check & Verify Access
             readyState = My.Component.PreInit.IsValidApplication()

@@ -80,7 +80,10 @@ Friend Class AU1x8108
 
         Try
             iReadyState = My.Component.PreInit.initAU(Me.Resources)
-            If iReadyState.ReadyState <> enuReadyState.Ok Then Return iReadyState
+            If iReadyState.ReadyState <> enuReadyState.Ok Then
+                Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
+                Return iReadyState
+            End If
 
             iReadyState = My.Component.PreInit.IsValidApplication()
             If Not iReadyState.ReadyState = enuReadyState.Ok Then

@@ -67,6 +67,7 @@ Class AU1x8109
         Try
             state = My.Component.PreInit.initAU(Me.Resources)
             If state.ReadyState <> enuReadyState.Ok Then
+                Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return state
             End If
             state = My.Component.PreInit.IsValidApplication()

@@ -87,6 +87,7 @@ Friend Class AU1x8110
             'Initialisation de la classe commune
             Dim enuCommon As AssignedUnit.ReadyState = My.Component.PreInit.initAU(Me.Resources)
             If enuCommon.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return enuCommon
             End If
 

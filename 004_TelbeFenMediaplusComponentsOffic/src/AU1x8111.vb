@@ -59,10 +59,9 @@ Friend Class AU1x8111
         TraceHelp.DebutTrace(Me.GetType.ToString, "PreInit")
 
         Try
-            ' A non-Ok state from initAU is returned without the closing trace call that the
-            ' other early returns make.
             Dim State As AssignedUnit.ReadyState = My.Component.PreInit.initAU(Resources)
             If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return State
             End If
 

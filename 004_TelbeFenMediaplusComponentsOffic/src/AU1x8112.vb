@@ -89,7 +89,7 @@ Friend Class AU1x8112
 
         Try
 
-            readyState = My.Component.PreInit.initAU(Resources) : If (readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then Return readyState
+            readyState = My.Component.PreInit.initAU(Resources) : If (readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit") : Return readyState
             readyState = My.Component.PreInit.IsValidApplication() : If (readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit") : Return readyState
             ' The working folder is emptied before any user setting is saved. This way Init
             ' copies the practice file into a clean folder.

@@ -71,6 +71,7 @@ Friend Class AU1x8113
             ' Each phase returns the first non-Ok ReadyState unchanged and skips the rest of its
             ' steps. The base method is called only when every step passes.
             If (result.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok) Then
+                TraceHelp.FinTrace(Me.GetType.ToString, System.Reflection.MethodInfo.GetCurrentMethod.Name)
                 Return result
             End If
 

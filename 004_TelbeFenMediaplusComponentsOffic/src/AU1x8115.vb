@@ -60,6 +60,7 @@ Friend Class AU1x8115
 
             oReadyState = My.Component.PreInit.initAU(Me.Resources)
             If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return oReadyState
             End If
 

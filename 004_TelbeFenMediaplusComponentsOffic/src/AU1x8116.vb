@@ -63,7 +63,10 @@ Friend Class AU1x8116
 
             Dim ReadyState As ReadyState
             ReadyState = My.Component.PreInit.initAU(Resources)
-            If Not ReadyState.ReadyState = enuState.Ok Then Return ReadyState
+            If Not ReadyState.ReadyState = enuState.Ok Then
+                TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
+                Return ReadyState
+            End If
 
             'vérifier que c'est la bonne application de votre module
             ReadyState = My.Component.PreInit.IsValidApplication()

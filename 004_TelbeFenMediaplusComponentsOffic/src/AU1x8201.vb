@@ -72,6 +72,7 @@ Class AU1x8201
 
             preInitState = My.Component.PreInit.initAU(Me.Resources)
             If preInitState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return preInitState
             End If
 

@@ -69,7 +69,10 @@ Friend Class AU1x8206
         Try
 
             Dim state As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.PreInit.initAU(Resources)
-            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return state
+            If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
+                Return state
+            End If
 
             state = My.Component.PreInit.IsValidApplication()
             If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then

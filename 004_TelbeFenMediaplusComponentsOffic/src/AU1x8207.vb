@@ -47,6 +47,7 @@ Friend Class AU1x8207
         Try
             Dim razRegistryReadyState As AssignedUnit.ReadyState = My.Component.PreInit.initAU(Me.Resources)
             If razRegistryReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return razRegistryReadyState
             End If
 

@@ -87,6 +87,7 @@ Friend Class AU1x8208
             '#R10
             state = My.Component.PreInit.initAU(Me.Resources)
             If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return state
             End If
 

@@ -58,7 +58,10 @@ Friend Class AU1x8209
         Try
             Dim r As AssignedUnit.ReadyState
             r = My.Component.PreInit.initAU(Resources)
-            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return r
+            If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(MyBase.GetType.ToString, "PreInit")
+                Return r
+            End If
 
             r = My.Component.PreInit.IsValidApplication
             If r.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then

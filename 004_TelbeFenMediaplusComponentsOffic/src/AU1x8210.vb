@@ -63,6 +63,7 @@ Friend Class AU1x8210
 
             RdyState = My.Component.PreInit.initAU(Resources)
             If RdyState.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return RdyState
             End If
 

@@ -62,7 +62,10 @@ Friend Class AU1x8301
 		Try
 			Dim lenmReadyState As AssignedUnit.ReadyState
 			lenmReadyState = My.Component.PreInit.initAU(Resources)
-			If Not lenmReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then Return lenmReadyState
+			If Not lenmReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
+				TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
+				Return lenmReadyState
+			End If
 
 			lenmReadyState = My.Component.PreInit.IsValidApplication
 			If Not lenmReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then

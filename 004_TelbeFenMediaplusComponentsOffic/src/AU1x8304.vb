@@ -86,6 +86,7 @@ Friend Class AU1x8304
             Dim myReturn As ReadyState = My.Component.PreInit.initAU(Resources)
 
             If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                FinTrace(Me.GetType.ToString, "PreInit")
                 Return myReturn
             End If
 

@@ -66,6 +66,7 @@ Friend Class AU1x8305
 
             If Not myReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
 
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return myReadyState
 
             End If

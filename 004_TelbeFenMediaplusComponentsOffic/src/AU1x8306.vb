@@ -57,7 +57,10 @@ Friend Class AU1x8306
         Try
             'Appel de la méthode commune initAU de la classe PreInit 
             Dim oRS_Ret As AssignedUnit.ReadyState = My.Component.PreInit.initAU(Me.Resources)
-            If (oRS_Ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then Return oRS_Ret
+            If (oRS_Ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
+                TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
+                Return oRS_Ret
+            End If
 
             'Appel de la méthode commune pour vérifier si l'application est valide  
             oRS_Ret = My.Component.PreInit.IsValidApplication()

@@ -83,6 +83,7 @@ Friend Class AU1x8307
             ' Any ReadyState other than 1 stops the phase at once and is returned as is,
             ' skipping the later steps and the base method. Every phase follows the same rule.
             If readyStateReturned.ReadyState <> 1 Then
+                TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return readyStateReturned
             End If
             readyStateReturned = My.Component.PreInit.IsValidApplication()

@@ -85,6 +85,7 @@ Class AU1x8308
 
             lReadyState = My.Component.PreInit.initAU(Me.Resources)
             If lReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return lReadyState
             End If
 

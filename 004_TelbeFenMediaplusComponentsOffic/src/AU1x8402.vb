@@ -65,6 +65,7 @@ Class AU1x8402
             ' Initialisation des resources
             Dim readyState As AssignedUnit.ReadyState = My.Component.PreInit.initAU(Resources)
             If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return readyState
             End If
             ' Verification de la version de l'application ainsi que la version du runtime

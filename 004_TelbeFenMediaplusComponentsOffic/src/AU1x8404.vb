@@ -65,6 +65,7 @@ Friend Class AU1x8404
             ' initialisation des donnees Resources et pioPaths
             Dim myReadyState As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.PreInit.initAU(Resources)
             If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return myReadyState
             End If
 

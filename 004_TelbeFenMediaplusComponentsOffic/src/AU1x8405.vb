@@ -66,6 +66,7 @@ Friend Class AU1x8405
             ' any settings are touched.
             retour = My.Component.PreInit.initAU(Resources)
             If retour.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return retour
             End If
 '--- Vérifie si la version d'Access est trouvée en utilisant Regedit

@@ -85,6 +85,7 @@ Class AU1x8406
 
             ReadyState = My.Component.preInit.initAU(Me.Resources)
             If (ReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
+                Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return ReadyState
             End If
 

@@ -90,6 +90,7 @@ Friend Class AU1x8407
             ' A failed resource check returns at once. The later steps, including the registry
             ' changes, are then never made.
             If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return myReadyState
             End If
             'controler la version du fichier Access doit etre >= 2000

@@ -72,6 +72,7 @@ Friend Class AU1x8408
             ' Steps run in order and the first non-Ok state is returned as is. MyBase.PreInit
             ' is only reached when every step succeeded.
             If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return rs
             End If
 #End Region

@@ -67,6 +67,7 @@ Friend Class AU1x8409
             ' Chargement des ressources de l'unit technique
             readyState = My.Component.PreInit.initAU(Resources)
             If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return readyState
             End If
 

@@ -93,6 +93,7 @@ Friend Class AU1x8411
             ' -- initialisation des chemins de fichiers selon les paramètres reçu.
             preinitState = My.Component.PreInit.initAU(Me.Resources)
             If Not (preinitState.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return preinitState
             End If
             'validation que Access est bien la version 2016

@@ -70,6 +70,7 @@ Friend Class AU1x8412
         Try
             Dim resultPreInit As AssignedUnit.ReadyState = My.Component.PreInit.initAU(Me.Resources)
             If resultPreInit.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return resultPreInit
             End If
 

@@ -33,6 +33,7 @@ Friend Class AU1x8413
 
             myReadyState = My.Component.PreInit.initAU(Me.Resources)
             If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return myReadyState
             End If
 

@@ -69,6 +69,7 @@ Friend Class AU1x8414
             Dim state As AssignedUnit.ReadyState = My.Component.PreInit.initAU(Resources)
             ' The working folder and settings are untouched when this returns early.
             If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return state
             End If
 

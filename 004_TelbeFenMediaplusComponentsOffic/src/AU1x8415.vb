@@ -69,6 +69,7 @@ Class AU1x8415
             'appel de la preinit pour initialiser les composants entre autre
             rdystaTemp = My.Component.PreInit.initAU(Me.Resources)
             If rdystaTemp.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return rdystaTemp
             End If
 

@@ -63,6 +63,7 @@ Friend Class AU1x8416
             'Initialisation de l'AU
             Dim stateAU As ReadyState = My.Component.PreInit.initAU(Resources)
             If stateAU.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return stateAU
             End If
 

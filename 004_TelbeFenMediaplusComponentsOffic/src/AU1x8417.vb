@@ -88,6 +88,7 @@ Friend Class AU1x8417
             Dim state As ReadyState
             state = My.Component.PreInit.initAU(Resources)
             If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return state
             End If
             state = My.Component.PreInit.IsValidApplication

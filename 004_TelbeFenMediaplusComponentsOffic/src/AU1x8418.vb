@@ -72,6 +72,7 @@ Friend Class AU1x8418
             'Etapes communes
             state = My.Component.PreInit.initAU(Me.Resources)
             If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return state
             End If
 

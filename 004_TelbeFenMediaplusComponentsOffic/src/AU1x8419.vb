@@ -53,9 +53,8 @@ Friend Class AU1x8419 : Inherits AssignedUnitModel
         Try
             ' Initialisation des ressources de la AU
             Dim rks As Base.AssignedUnit.ReadyState = My.Component.PreInit.initAU(Resources)
-            ' A resource failure returns here before the trace is closed, unlike every other
-            ' early return in this class.
             If rks.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return rks
             End If
 

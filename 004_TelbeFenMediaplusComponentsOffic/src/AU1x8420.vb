@@ -84,7 +84,10 @@ Friend Class AU1x8420
             Dim tmpReadyState As AssignedUnit.ReadyState
 
             tmpReadyState = My.Component.PreInit.initAU(Me.Resources)
-            If tmpReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return tmpReadyState
+            If tmpReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
+                Return tmpReadyState
+            End If
 
             tmpReadyState = My.Component.PreInit.IsValidApplication
             If tmpReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then

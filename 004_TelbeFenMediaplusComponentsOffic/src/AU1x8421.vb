@@ -71,6 +71,7 @@ Friend Class AU1x8421
             'initialisation du AU
             result = My.Component.PreInit.initAU(Me.Resources)
             If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return result
             End If
 

@@ -77,7 +77,10 @@ Friend Class AU1x8423
 
             ' appel des méthodes génériques
             Dim rdyState As AssignedUnit.ReadyState = My.Component.PreInit.initAU(Resources)
-            If rdyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return rdyState
+            If rdyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
+                Return rdyState
+            End If
 
             rdyState = My.Component.PreInit.IsValidApplication()
             If rdyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then

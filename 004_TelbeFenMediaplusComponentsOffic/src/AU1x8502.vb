@@ -84,6 +84,7 @@ Friend Class AU1x8502
             ' The first step that is not Ok is returned unchanged, and the later steps are
             ' skipped. MyBase.PreInit is reached only when all steps succeed.
             If retour.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString(), NameOf(PreInit))
                 Return retour
             End If
 

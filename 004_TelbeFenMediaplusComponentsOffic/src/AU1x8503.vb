@@ -67,6 +67,7 @@ Class AU1x8503
             ' Any state other than 1 stops the phase and is passed back to the caller as it
             ' is. The same rule applies after every step in every phase.
             If ReadyStateVar.ReadyState <> 1 Then
+                TelbeFen.Mediaplus.Components.Office.V2016.Access.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return ReadyStateVar
             End If
 

@@ -85,6 +85,7 @@ Friend Class AU1x8504
             ' Any state other than Ready stops the phase and is returned unchanged. Every phase in
             ' this class follows the same rule.
             If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return (myReadyState)
             End If
             ' The application is checked only after resources load. Next the working folder is

@@ -52,6 +52,7 @@ Friend Class AU1x8505
             Dim res As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
             res = My.Component.PreInit.initAU(Resources)
             If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return res
             End If
             res = My.Component.PreInit.IsValidApplication()

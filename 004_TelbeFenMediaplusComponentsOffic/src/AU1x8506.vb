@@ -56,6 +56,7 @@ Class AU1x8506
             ' Initialisation des variables globales depuis la base de donnees
             Dim result As AssignedUnit.ReadyState = My.Component.PreInit.initAU(Resources)
             If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return result
             End If
 

@@ -66,6 +66,7 @@ Friend Class AU1x8507
             ' Initialisation des ressources
             Dim readyState As ReadyState = My.Component.PreInit.initAU(Resources)
             If readyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return readyState
             End If
             'Vérifie la cohérence du système

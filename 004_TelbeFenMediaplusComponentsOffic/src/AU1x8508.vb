@@ -64,7 +64,10 @@ Friend Class AU1x8508
 
             ' Appel la fonction d'initialisation global
             o_Ready = My.Component.PreInit.initAU(Me.Resources)
-            If Not o_Ready.ReadyState = ReadyState.EnuReadyState.Ok Then Return o_Ready
+            If Not o_Ready.ReadyState = ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
+                Return o_Ready
+            End If
 
             ' Vérifie si le fichier correspond au fichier choisi par l'utiliateur.
             o_Ready = My.Component.PreInit.IsValidApplication()

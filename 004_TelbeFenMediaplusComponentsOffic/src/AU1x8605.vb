@@ -75,6 +75,7 @@ Friend Class AU1x8605
             Dim toResultPreInit As AssignedUnit.ReadyState = My.Component.PreInit.initAU(MyBase.Resources)
             '' If the answer of the component is not looking for, we call again the Plugin
             If toResultPreInit.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return toResultPreInit
             End If
 

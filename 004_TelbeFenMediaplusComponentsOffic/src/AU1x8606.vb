@@ -48,6 +48,7 @@ Friend Class AU1x8606
         Try
             Dim myreadystate = My.Component.PreInit.InitAu(resources)
             If (myreadystate.readyState <> ReadyState.enuReadyState.Ok) Then
+                tools.traceHelp.finTrace(MyBase.GetType.ToString, "PreInit")
                 Return myreadystate
             End If
             'specific to the database (access version)

@@ -93,6 +93,7 @@ Class AU1x8607
             ' A ReadyState other than 1 stops the phase, and that state is passed back to the
             ' caller unchanged.
             If rdstate.ReadyState <> 1 Then
+                TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return rdstate
             End If
 

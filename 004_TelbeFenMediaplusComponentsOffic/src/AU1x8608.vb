@@ -73,6 +73,7 @@ Friend Class AU1x8608
             'S'initialise - on récupére les valeurs du registres et des propriètés de MediaPlus.
             Dim ready As AssignedUnit.ReadyState = My.Component.PreInit.initAU(Me.Resources)
             If (ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return ready
             End If
 

@@ -82,6 +82,7 @@ Friend Class AU1x8610
             myAuReady = My.Component.PreInit.initAU(Resources)
             ' If initAU does not succeed, the unit returns at once and Access is not checked.
             If (myAuReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return myAuReady
             End If
 

@@ -66,6 +66,7 @@ Friend Class AU1x8611
       ' Opérations préalables
       readyState = My.Component.PreInit.initAU(Resources)
       If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+        TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
         Return readyState
       End If
 

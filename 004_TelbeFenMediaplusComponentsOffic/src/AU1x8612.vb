@@ -75,6 +75,7 @@ Friend Class AU1x8612
             ' once, and the later steps are skipped.
             tstReadyState = My.Component.PreInit.initAU(Resources)
             If tstReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return tstReadyState
             End If
 

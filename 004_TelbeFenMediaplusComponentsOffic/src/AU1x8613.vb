@@ -71,7 +71,10 @@ Friend Class AU1x8613
         Dim preInitReadyState As AssignedUnit.ReadyState
         Try
             preInitReadyState = My.Component.PreInit.initAU(Resources)
-            If preInitReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return preInitReadyState
+            If preInitReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
+                Return preInitReadyState
+            End If
             preInitReadyState = My.Component.PreInit.IsValidApplication()
             If preInitReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")

@@ -98,6 +98,7 @@ Friend Class AU1x8614
             ' paths from AuResources.
             Dim enuretour As ReadyState = My.Component.PreInit.initAU(Resources)
             If enuRetour.ReadyState <> EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return enuRetour
             End If
 

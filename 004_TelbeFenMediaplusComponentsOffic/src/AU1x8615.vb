@@ -82,7 +82,10 @@ Class AU1x8615
 
             'effectue les opérateurs relatifs à l'init
             lsResult = My.Component.PreInit.initAU(Resources)
-            If (lsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then Return lsResult
+            If (lsResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
+                FinTrace(Me.GetType().ToString(), "PreInit")
+                Return lsResult
+            End If
 
             'vérifie que le file au contenant l'énoncé est bien dans le bon context
             lsResult = My.Component.PreInit.IsValidApplication()

@@ -64,6 +64,7 @@ Friend Class AU1x8617
         Try
             Dim result As AssignedUnit.ReadyState = My.Component.PreInit.initAU(Me.Resources)
             If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return result
             End If
             ' The application check comes before the working folder is emptied and settings

@@ -68,6 +68,7 @@ Friend Class AU1x888001
             ' Resources must load first because the page path checked below is built from resource
             ' strings; a non-Ok state is returned as is, and the base PreInit is not called.
             If lReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return lReadyState
             End If
 

@@ -72,6 +72,7 @@ Friend Class AU1x8616
         Try
             Dim returnValue As ReadyState = My.Component.PreInit.initAU(Resources)
             If returnValue.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return returnValue
             End If
 

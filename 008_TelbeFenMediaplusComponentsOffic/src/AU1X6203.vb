@@ -60,6 +60,7 @@ Friend Class AU1x6203
             state = My.Component.PreInit.initAU(Resources)
 
             If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return state
             End If
 

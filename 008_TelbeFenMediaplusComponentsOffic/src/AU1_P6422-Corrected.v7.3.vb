@@ -76,6 +76,7 @@ Friend Class AU1x6422
 
             Dim state As ReadyState = My.Component.PreInit.initAU(Resources)
             If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return state
             End If
 

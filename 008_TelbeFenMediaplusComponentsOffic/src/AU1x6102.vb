@@ -52,6 +52,7 @@ Friend Class AU1x6102
             'Initialiser la classe AU
             Dim oReadyState As AssignedUnit.ReadyState = My.Component.PreInit.initAU(Me.Resources)
             If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return oReadyState
             End If
 

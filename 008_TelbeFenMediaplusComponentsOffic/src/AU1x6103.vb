@@ -62,7 +62,10 @@ Friend Class AU1x6103
         Try
             ' Préinitialisation de l'unité
             Dim ReadyState As AssignedUnit.ReadyState = My.Component.PreInit.initAU(Resources)
-            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return ReadyState
+            If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
+                Return ReadyState
+            End If
 
             ' Validation que l'application ouverte est correcte
             ReadyState = My.Component.PreInit.IsValidApplication()

@@ -73,6 +73,7 @@ Friend Class AU1x6104
             'Initialiser la pré-initialisation de l'unité attribuée 
             Dim rreadyState As AssignedUnit.ReadyState = My.Component.PreInit.initAU(Resources)
             If rreadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return rreadyState
             End If
 

@@ -75,6 +75,7 @@ Friend Class AU1x6105
 
             returnValue = My.Component.PreInit.initAU(Resources)
             If returnValue.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return returnValue
             End If
             returnValue = My.Component.PreInit.IsValidApplication()

@@ -71,7 +71,10 @@ Friend Class AU1x6106 : Inherits AssignedUnitModel
         '!!//ENDPREINIT DO NOT REMOVE THIS
             ' Tasks to be done before loading document(s)
             Dim ready As AssignedUnit.ReadyState = My.Component.PreInit.initAU(Resources)
-            If ready.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then Return ready
+            If ready.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
+                FinTrace(Me.GetType.ToString, "PreInit")
+                Return ready
+            End If
         '!!//BEGINCUSTOMCODE PREINIT AU1x6106.PreInit Write your custom code here
         'Tache a passer avant le preinit
 

@@ -61,7 +61,10 @@ Friend Class AU1x6107
 
             'Vérifications des ressources
             res = My.Component.PreInit.initAU(Resources)
-            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return res
+            If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
+                Return res
+            End If
 
             'Vérification de la bonne installation du produit
             res = My.Component.PreInit.IsValidApplication

@@ -61,6 +61,7 @@ Friend Class AU1x6108
             'Initialisation de l'AU
             Dim uscResult As ReadyState = My.Component.PreInit.initAU(Resources)
             If uscResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return uscResult
             End If
 

@@ -64,6 +64,7 @@ Friend Class AU1x6109
             ' run.
             Dim state As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.PreInit.initAU(Resources) 'Lancement de la fonction d'initialisation
             If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return state
             End If
             state = My.Component.PreInit.IsValidApplication()

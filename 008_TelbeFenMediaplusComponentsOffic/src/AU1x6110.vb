@@ -65,6 +65,7 @@ Friend Class AU1x6110
             Dim currentReadyState As ReadyState
             currentReadyState = My.Component.PreInit.initAU(Me.Resources)
             If currentReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return currentReadyState
             End If
 

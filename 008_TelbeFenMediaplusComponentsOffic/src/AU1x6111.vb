@@ -90,6 +90,7 @@ Friend Class AU1x6111
             'attribut les ressources
             preInitReadyState = My.Component.PreInit.initAU(Resources)
             If preInitReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return preInitReadyState
             End If
 

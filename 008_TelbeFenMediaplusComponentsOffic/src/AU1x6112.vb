@@ -51,7 +51,10 @@ Friend Class AU1x6112
         TraceHelp.DebutTrace(Me.GetType.ToString, "PreInit")
         Try
             Dim resPreInit As ABase = My.Component.PreInit.initAU(Resources)
-            If resPreInit.ReadyState <> ABase.EnuReadyState.Ok Then Return resPreInit
+            If resPreInit.ReadyState <> ABase.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
+                Return resPreInit
+            End If
             resPreInit = My.Component.PreInit.IsValidApplication()
             If resPreInit.ReadyState <> ABase.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")

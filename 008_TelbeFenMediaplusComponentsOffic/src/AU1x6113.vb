@@ -80,7 +80,10 @@ Friend Class AU1x6113
 
             Dim state As AssignedUnit.ReadyState = My.Component.PreInit.initAU(Resources)
 
-            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return state
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
+                Return state
+            End If
 
             state = My.Component.PreInit.IsValidApplication()
 

@@ -62,6 +62,7 @@ Friend Class AU1x6114
 
             rs = V2013.Access.AssignedUnits.My.Component.PreInit.initAU(Resources)
             If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace([GetType].ToString, "PreInit")
                 Return rs
             End If
 

@@ -59,7 +59,10 @@ Class AU1x6115
             Dim objReadyState As Client.Plugin.Base.AssignedUnit.ReadyState
 
             objReadyState = My.Component.PreInit.initAU(Resources)
-            If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then Return objReadyState
+            If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
+                Return objReadyState
+            End If
 
             objReadyState = My.Component.PreInit.IsValidApplication
             If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then

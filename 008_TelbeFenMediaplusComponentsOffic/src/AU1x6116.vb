@@ -85,7 +85,10 @@ Friend Class AU1x6116
 
             vteCurReadyState = My.Component.PreInit.initAU(Resources)
 
-            If vteCurReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then Return vteCurReadyState
+            If vteCurReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
+                Return vteCurReadyState
+            End If
 
             vteCurReadyState = My.Component.PreInit.IsValidApplication
 

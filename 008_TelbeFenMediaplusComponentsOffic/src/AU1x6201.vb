@@ -41,6 +41,7 @@ Friend Class AU1x6201
         Try
             iobjReadyState = My.Component.PreInit.initAU(resources)
             If iobjReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return iobjReadyState
             End If
             iobjReadyState = My.Component.PreInit.IsValidApplication()

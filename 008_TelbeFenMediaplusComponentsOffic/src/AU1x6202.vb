@@ -76,6 +76,7 @@ Friend Class AU1x6202
             'Initialiser l'AU
             objReadystate = My.Component.PreInit.initAU(Resources)
             If objReadystate.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return objReadystate
             End If
 

@@ -64,6 +64,7 @@ Friend Class AU1x6205 : Inherits AssignedUnitModel
             ' Each step's state is checked before the next step runs. The first non-Ready state is
             ' returned, and the base PreInit is not called.
             If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return myReadyState
             End If
 

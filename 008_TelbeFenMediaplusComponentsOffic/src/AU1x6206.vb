@@ -48,6 +48,7 @@ Class AU1x6206
             ' On appélle la procedure standardisé de pré-initialisation de l'UA
             Dim res As AssignedUnit.ReadyState = My.Component.PreInit.initAU(Resources)
             If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return res
             End If
             ' On effectue un contrôle pour savoir si l'application est valide

@@ -82,7 +82,10 @@ Friend Class AU1x6207
 
             ' Appel des méthodes généricques de Access
             result = My.Component.PreInit.initAU(Me.Resources)
-            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then Return result
+            If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
+                Return result
+            End If
 
             ' Vérifie que l'application est de la bonne version
             result = My.Component.PreInit.IsValidApplication()

@@ -90,6 +90,7 @@ Friend Class AU1x6208
 
             ControlResult = My.Component.PreInit.initAU(Resources)
             If Not (ControlResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok) Then
+                TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return ControlResult
             End If
 

@@ -53,7 +53,10 @@ Friend Class AU1x6209
         Try
             'initialisation des ressources 
             Ready = My.Component.PreInit.initAU(Resources)
-            If Ready.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return Ready
+            If Ready.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
+                Return Ready
+            End If
             ' Application validity is checked only once resources have initialised.
             Ready = My.Component.PreInit.IsValidApplication
             If Ready.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then

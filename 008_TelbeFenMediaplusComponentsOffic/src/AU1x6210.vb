@@ -70,6 +70,7 @@ Friend Class AU1x6210
          ' Stops before the application check if the unit's resources could not be loaded.
          Dim functionsResult As Base.AssignedUnit.ReadyState = My.Component.PreInit.initAU(Me.Resources)
          If Not functionsResult.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+            TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
             Return functionsResult
          End If
          functionsResult = My.Component.PreInit.IsValidApplication()

@@ -83,6 +83,7 @@ Friend Class AU1x6301
             'initialisation de l'AU 
             pioState = My.Component.PreInit.initAU(Me.Resources)
             If pioState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return pioState
             End If
 

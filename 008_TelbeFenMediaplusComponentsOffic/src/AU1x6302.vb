@@ -100,7 +100,10 @@ Friend Class AU1x6302
             Dim r = My.Component.PreInit.initAU(Resources)
             ' A failed state from the framework is returned as is, and none of the folder or
             ' parameter steps below run.
-            If r.ReadyState <> ReadyState.EnuReadyState.Ok Then Return r
+            If r.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
+                Return r
+            End If
             'Ajout 171012
             r = My.Component.PreInit.IsValidApplication()
             If r.ReadyState <> ReadyState.EnuReadyState.Ok Then

@@ -75,6 +75,7 @@ Friend Class AU1x6304
             ' Initialisation de l'AU
             ReadyState = My.Component.PreInit.initAU(Resources)
             If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return ReadyState
             End If
 

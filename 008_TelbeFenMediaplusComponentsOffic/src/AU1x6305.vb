@@ -69,7 +69,10 @@ Friend Class AU1x6305
             Dim reply As ReadyState = My.Component.PreInit.initAU(Resources)
             ' A ReadyState of 1 means carry on. Any other value is handed back unchanged and ends
             ' the phase, so the base PreInit is not reached.
-            If reply.ReadyState <> 1 Then Return reply
+            If reply.ReadyState <> 1 Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
+                Return reply
+            End If
 
             'Check if Access is actived
             reply = My.Component.PreInit.IsValidApplication

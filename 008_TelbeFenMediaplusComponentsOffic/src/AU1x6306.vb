@@ -74,7 +74,10 @@ Friend Class AU1x6306
 
             'check if the application is running and get the database name
             state = My.Component.PreInit.initAU(Resources)
-            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then Return state
+            If (state.ReadyState <> ReadyState.EnuReadyState.Ok) Then
+                TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
+                Return state
+            End If
 
             ' Stop here if the application is not valid, before the working folder is emptied or
             ' any settings are read.

@@ -77,7 +77,10 @@ Friend Class AU1x6307
 
 			'Initialisation de la classe
 			Dim lriResult As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.PreInit.initAU(Resources)
-			If lriResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return lriResult
+			If lriResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+				TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
+				Return lriResult
+			End If
 
 			'Vérification de la version d'Access
 			lriResult = My.Component.PreInit.IsValidApplication

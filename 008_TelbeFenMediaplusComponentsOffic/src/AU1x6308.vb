@@ -81,7 +81,10 @@ Friend Class AU1x6308
         Try
             'initialisation de l'AU
             Dim lrsReadyStateResult As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.PreInit.initAU(Resources)
-            If lrsReadyStateResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return lrsReadyStateResult
+            If lrsReadyStateResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
+                Return lrsReadyStateResult
+            End If
 
             'test si l'AU est lance a partir du bon logiciel  
             lrsReadyStateResult = My.Component.PreInit.IsValidApplication()

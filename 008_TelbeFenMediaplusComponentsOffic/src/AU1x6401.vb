@@ -94,6 +94,7 @@ Friend Class AU1x6401
             ' untouched.
             Dim myReadyState As AssignedUnit.ReadyState = My.Component.PreInit.initAU(Me.Resources)
             If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return myReadyState
             End If
 

@@ -68,6 +68,7 @@ Friend Class AU1x6402
             ' any folder or parameter is touched.
             Dim state As ReadyState = My.Component.PreInit.initAU(Me.Resources)
             If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return state
             End If
 

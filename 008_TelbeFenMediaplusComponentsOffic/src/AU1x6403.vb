@@ -74,7 +74,10 @@ Friend Class AU1x6403
 
         Try
             state = My.Component.PreInit.initAU(Resources)
-            If Not state.ReadyState = ReadyState.EnuReadyState.Ok Then Return state
+            If Not state.ReadyState = ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
+                Return state
+            End If
 
             ' The application check comes before the working folder is emptied and the registry
             ' values are saved, so an invalid application leaves both untouched.

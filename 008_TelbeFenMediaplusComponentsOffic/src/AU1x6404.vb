@@ -93,6 +93,7 @@ Friend Class AU1x6404
         Try
             Dim state As AssignedUnit.ReadyState = My.Component.PreInit.initAU(Me.Resources)
             If Not state.ReadyState = Assignedunit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return state
             End If
 

@@ -66,6 +66,7 @@ Friend Class AU1x6405
             Dim state As AssignedUnit.ReadyState
             state = My.Component.PreInit.initAU(Resources)
             If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return state 'RETURN
             End If
 

@@ -80,7 +80,10 @@ Friend Class AU1x6406
         Try
 
             pcltReadyState = My.Component.PreInit.initAU(MyBase.Resources)
-            If pcltReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return pcltReadyState
+            If pcltReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
+                Return pcltReadyState
+            End If
 
             pcltReadyState = My.Component.PreInit.IsValidApplication
             If pcltReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then

@@ -63,7 +63,10 @@ Friend Class AU1x6407
             result = My.Component.PreInit.initAU(Resources)
             ' Any non-Ok result ends the phase early, so MyBase.PreInit is reached only when
             ' every step succeeded. The other phases follow the same rule.
-            If result.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return result
+            If result.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
+                Return result
+            End If
 
             result = My.Component.PreInit.IsValidApplication
             If result.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then

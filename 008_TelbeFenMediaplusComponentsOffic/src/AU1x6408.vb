@@ -75,6 +75,7 @@ Class AU1x6408
             Dim ret As ReadyState
             ret = My.Component.PreInit.initAU(Me.Resources)
             If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                FinTrace(Me.GetType.ToString, "PreInit")
                 Return ret
             End If
 

@@ -75,6 +75,7 @@ Friend Class AU1x6409
 
             ' Any result other than Ok stops the phase and is returned to the caller unchanged.
             If stateRslt.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return stateRslt
             End If
 

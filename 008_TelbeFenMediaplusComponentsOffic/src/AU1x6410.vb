@@ -72,6 +72,7 @@ Friend Class AU1x6410
             Dim myReturn As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
             myReturn = TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.PreInit.initAU(Resources)
             If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return myReturn
             End If
 

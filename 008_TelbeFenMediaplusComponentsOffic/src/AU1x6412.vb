@@ -70,7 +70,10 @@ Friend Class AU1x6412
 
             'Initialisation des variables CONSTANTES de l'UA
             rsReturn = My.Component.PreInit.initAU(Resources)          'initialisation de l'UA avec les ressources
-            If rsReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return rsReturn
+            If rsReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                Call TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
+                Return rsReturn
+            End If
 
             rsReturn = My.Component.PreInit.IsValidApplication()            'verification de la version de l'application
             If rsReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then

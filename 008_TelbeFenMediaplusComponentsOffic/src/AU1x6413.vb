@@ -45,6 +45,7 @@ Friend Class AU1x6413
             Dim IsValidated As AssignedUnit.ReadyState
             IsValidated = My.Component.PreInit.initAU(Resources)
             If Not IsValidated.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return IsValidated
             End If
 

@@ -78,6 +78,7 @@ Friend Class AU1x6414
 
             '-Vérifier si l'AU est prête()
             If lclReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return lclReadyState
             End If
 

@@ -68,6 +68,7 @@ Friend Class AU1x6415
 
             myReadyState = My.Component.PreInit.initAU(Resources)
             If Not myReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return myReadyState
             End If
 

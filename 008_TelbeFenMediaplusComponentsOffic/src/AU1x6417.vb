@@ -56,6 +56,7 @@ Friend Class AU1x6417
             'Initialisation de l'AU
             tmpResult = My.Component.PreInit.initAU(Resources)
             If tmpResult.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return tmpResult
             End If
             'verifier la validité de l'environement

@@ -77,7 +77,10 @@ Friend Class AU1x6418
 
             'traitement commun
             returnReadyState = My.Component.PreInit.initAU(Me.Resources)
-            If returnReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then Return returnReadyState
+            If returnReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
+                Return returnReadyState
+            End If
 
             '---------------------- dependances ------------------------
             returnReadyState = My.Component.PreInit.IsValidApplication

@@ -78,6 +78,7 @@ Class AU1x6419
             ' Any state other than Ok ends the phase at once and is handed back as is. In that
             ' case the working folder has not been emptied and no settings have been saved.
             If myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return myReadyState
             End If
 

@@ -50,7 +50,10 @@ Friend Class AU1x6420
 			Dim ru As Base.AssignedUnit.ReadyState
 
 			ru = My.Component.PreInit.initAU(Resources)
-			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return ru
+			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+				Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
+				Return ru
+			End If
 			ru = My.Component.PreInit.IsValidApplication
 			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")

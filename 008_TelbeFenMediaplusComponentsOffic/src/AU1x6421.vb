@@ -76,7 +76,10 @@ Class AU1x6421
         TraceHelp.DebutTrace(Me.GetType.ToString, "PreInit")
         Try
             Dim rReadyState As ReadyState = [My].Component.PreInit.initAU(Resources)
-            If rReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then Return rReadyState 'Si le retour de l'initialisation n'est pas satisfaisant 
+            If rReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
+                Return rReadyState 'Si le retour de l'initialisation n'est pas satisfaisant
+            End If
 
             rReadyState = [My].Component.PreInit.IsValidApplication()
             If rReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then

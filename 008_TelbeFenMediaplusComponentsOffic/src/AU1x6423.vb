@@ -66,6 +66,7 @@ Class AU1x6423
             ' If the resources are not ready, the phase stops before it touches the working
             ' folder or the registry.
             If Not rdyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return rdyState
             End If
 

@@ -109,7 +109,10 @@ Friend Class AU1x6501
             readyState = My.Component.PreInit.initAU(Me.Resources)
 
             'Exit if initAU returns a state not Ready
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return readyState
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
+                Return readyState
+            End If
 
             'Check that the application is valid.
             readyState = My.Component.PreInit.IsValidApplication()

@@ -104,7 +104,10 @@ Friend Class AU1x6502
             'Initialisation : Ressources, Propriétés ...
             '--------------------------------------------------------------------------            
             Dim rValue As ReadyState = My.Component.PreInit.initAU(Resources)
-            If rValue.ReadyState <> ReadyState.EnuReadyState.Ok Then Return rValue
+            If rValue.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
+                Return rValue
+            End If
 
             'test si l'application courante est compatible avec l'unité affectée
             rValue = My.Component.PreInit.IsValidApplication()

@@ -59,6 +59,7 @@ Friend Class AU1x6503
             Dim pResult = My.Component.PreInit.initAU(Me.Resources)
 
             If Not (pResult.ReadyState = ReadyState.EnuReadyState.Ok) Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return pResult
             End If
 

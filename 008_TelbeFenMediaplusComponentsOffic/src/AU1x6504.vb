@@ -107,6 +107,7 @@ Friend Class AU1x6504
             ' A failed resource initialisation stops the phase before the working folder is
             ' emptied or any setting is saved.
             If Not retState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return retState
             End If
 

@@ -78,6 +78,7 @@ Friend Class AU1x6505
 
             rs = My.Component.PreInit.initAU(Resources)
             If (rs.ReadyState <> ReadyState.EnuReadyState.Ok) Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return rs
             End If
 

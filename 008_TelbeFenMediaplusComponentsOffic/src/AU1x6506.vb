@@ -59,6 +59,7 @@ Friend Class AU1x6506
             'Init the component resources
             ReadyState = My.Component.PreInit.initAU(Resources)
             If (ReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
+                TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return ReadyState
             End If
             'validate application vervion

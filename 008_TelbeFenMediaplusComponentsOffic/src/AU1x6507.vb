@@ -47,7 +47,10 @@ Class AU1x6507
 
             ' First fonction to init the parmeters. 
             autestReadyState = My.Component.PreInit.initAU(Me.Resources)
-            If autestReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return autestReadyState
+            If autestReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
+                Return autestReadyState
+            End If
 
 
             ' Check the valid application

@@ -73,6 +73,7 @@ Class AU1x6508
             Dim testReady As ReadyState
             testReady = My.Component.PreInit.initAU(MyBase.Resources)
             If testReady.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return testReady
             End If
 

@@ -66,6 +66,7 @@ Friend Class AU1x6601
 
             Dim r = My.Component.PreInit.initAU(Me.Resources)
             If r.ReadyState <> 1 Then
+                Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return r
             End If
 

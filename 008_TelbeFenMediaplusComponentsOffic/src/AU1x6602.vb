@@ -50,7 +50,7 @@ Friend Class AU1x6602
 
         Try
             Dim tempReadyState As AssignedUnit.ReadyState = My.Component.PreInit.initAU(Resources)
-            If tempReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return tempReadyState
+            If tempReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then TraceHelp.FinTrace(Me.GetType.ToString, "PreInit") : Return tempReadyState
 
             tempReadyState = My.Component.PreInit.IsValidApplication()
             If tempReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then

@@ -69,9 +69,8 @@ Friend Class AU1x6603
             '_____________________________________________________________________________________________
             Dim state As ReadyState = My.Component.PreInit.initAU(Resources)
 
-            ' This early return does not call FinTrace, unlike the other returns in this
-            ' method.
             If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return state
             End If
 

@@ -79,6 +79,7 @@ Friend Class AU1x6604
             'Vérifie que le composant Appli_Access accompagne bien cette UA.
             ETreadyState = My.Component.PreInit.initAU(Me.Resources)
             If ETreadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return ETreadyState
             End If
             'Vérifie que la version d'Access installée est valide, sinon erreur.

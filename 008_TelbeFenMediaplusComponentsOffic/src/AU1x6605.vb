@@ -109,6 +109,7 @@ Friend Class AU1x6605
 
             pioReadyState = My.Component.PreInit.initAU(Resources)
             If Not pioReadyState.ReadyState = enuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return pioReadyState
             End If
 

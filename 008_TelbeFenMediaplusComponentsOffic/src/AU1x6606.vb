@@ -102,7 +102,10 @@ Friend Class AU1x6606
             Dim rs As ReadyState = My.Component.PreInit.initAU(Resources)
             ' Any non-Ready state stops the phase at once. The later steps and the base
             ' PreInit are skipped.
-            If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then Return rs
+            If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
+                Return rs
+            End If
 
             ' Vérifier que l'application est paramétrée correctement
             rs = My.Component.PreInit.IsValidApplication()

@@ -66,6 +66,7 @@ Friend Class AU1x6607
             ' Initialisation de l'unité affectée
             _readyState = My.Component.PreInit.initAU(Resources)
             If _readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return _readyState
             End If
 

@@ -66,6 +66,7 @@ Friend Class AU1x6608
       Dim result As AssignedUnit.ReadyState = My.Component.PreInit.initAU(Me.Resources)
 
       If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+        AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
         Return result
       End If
 

@@ -82,6 +82,7 @@ Friend Class AU1x6610
             'Initialise les paramètres communs de l'application
             Dim state As ReadyState = My.Component.PreInit.initAU(Resources)
             If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return state
             End If
 

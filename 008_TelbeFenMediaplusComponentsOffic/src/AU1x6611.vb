@@ -73,6 +73,7 @@ Friend Class AU1x6611
             ' working folder is emptied or any parameter is saved.
             state = My.Component.PreInit.initAU(Resources)
             If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, NameOf(PreInit))
                 Return state
             End If
 

@@ -86,6 +86,7 @@ Inherits AssignedUnitModel
             myReturn = My.Component.PreInit.initAU(Resources)
 
             If myReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return myReturn
             End If
 

@@ -65,7 +65,10 @@ Friend Class AU1x6613
             Dim auState As FrameWork.AssignedUnit.ReadyState
 
             auState = My.Component.PreInit.initAU(Me.Resources)
-            If auState.ReadyState <> FrameWork.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return auState
+            If auState.ReadyState <> FrameWork.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
+                Return auState
+            End If
 
             auState = My.Component.PreInit.IsValidApplication
             If auState.ReadyState <> FrameWork.AssignedUnit.ReadyState.EnuReadyState.Ok Then

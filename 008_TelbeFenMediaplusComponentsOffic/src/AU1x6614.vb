@@ -72,6 +72,7 @@ Friend Class AU1x6614
 
             res = My.Component.PreInit.initAU(Me.Resources)
             If res.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return res
             End If
 

@@ -70,6 +70,7 @@ Class AU1x6615
             'tasks needed at begining of each logical task
             Dim lars As Base.AssignedUnit.ReadyState = TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.PreInit.initAU(Me.Resources)
             If lars.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return lars
             End If
 

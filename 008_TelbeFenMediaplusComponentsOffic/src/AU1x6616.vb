@@ -83,7 +83,10 @@ Friend Class AU1x6616
             '===============================================================================================================
             '----- On initialise l'unité affectée
             Dim readyState As AssignedUnit.ReadyState = My.Component.PreInit.initAU(Resources)
-            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return readyState
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
+                Return readyState
+            End If
 
             '----- On vérifie que l'application est conforme à nos attentes
             readyState = My.Component.PreInit.IsValidApplication()

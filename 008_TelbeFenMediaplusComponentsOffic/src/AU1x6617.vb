@@ -61,6 +61,7 @@ Friend Class AU1x6617
             'Call the component init manager.
             readyState = My.Component.PreInit.initAU(Resources)
             If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.finTrace(Me.GetType.ToString, "PreInit")
                 Return readyState
             End If
             ' Check the application  

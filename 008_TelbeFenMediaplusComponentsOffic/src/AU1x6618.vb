@@ -63,9 +63,8 @@ Friend Class AU1x6618
 
             'Initialisation des valeurs
             rs = My.Component.PreInit.initAU(Me.Resources)
-            ' This early return does not close the trace started above. Every other early return
-            ' in this method does close it.
             If rs.ReadyState <> enuReadyState.Ok Then
+                Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return rs
             End If
             'Contrôle du contexte d'exécution

@@ -82,7 +82,10 @@ Friend Class AU1x688002
             ' The generic unit initialisation runs first. A non-Ok state is returned
             ' unchanged, and the HTML file check is then not attempted.
             Dim returnValue As AssignedUnit.ReadyState = My.Component.PreInit.initAU(Resources)
-            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return returnValue
+            If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
+                Return returnValue
+            End If
 
             ' Page URL = base animated-units URI + exercise reference + container file name,
             ' all read from resources. Init builds the same URL, so both places must change

@@ -67,6 +67,7 @@ Friend Class AU1x6101
 
             eta = My.Component.PreInit.initAU(Me.Resources)
             If eta.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.OK Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return eta
             End If
 

@@ -41,7 +41,10 @@ Friend Class AU1x688001
 
             ' An initAU failure is returned as is, which skips the file check, the container
             ' set-up and MyBase.PreInit.
-            If result.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return result
+            If result.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
+                Return result
+            End If
 
             ' Check for Html file
             Dim htmlFilePath As String = common.CombineUrl(Paths.BaseAnimatedAusUri, New String() _

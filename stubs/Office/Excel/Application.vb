@@ -45,6 +45,7 @@ Namespace Global.Microsoft.Office.Interop.Excel
         Public ReadOnly Property Name As String = "Microsoft Excel"
         Public Property Visible As Boolean
         Public Property ScreenUpdating As Boolean = True
+        Public Property DisplayAlerts As Boolean = True
         Public Property Interactive As Boolean = True
         ''' <summary>False while Excel is busy (a cell in edit mode, a dialog open).</summary>
         Public Property Ready As Boolean = True

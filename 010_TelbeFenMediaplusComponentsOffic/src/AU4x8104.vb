@@ -372,6 +372,7 @@ Friend Class AU4x8104
 			Throw BEx
 		Finally
 			sheetCell = Nothing
+			If cellb3 IsNot Nothing Then cellb3.Clear()
 			cellb3 = Nothing
 			common = Nothing
 		End Try

@@ -597,6 +597,7 @@ Friend Class AU4x6104
             Throw newEx
         Finally
             c3Cell = Nothing
+            If testCell IsNot Nothing Then testCell.Clear()
             testCell = Nothing
             common = Nothing
         End Try

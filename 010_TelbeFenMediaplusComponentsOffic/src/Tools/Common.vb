@@ -192,6 +192,7 @@ Namespace Tools
                     If workbookName = "" Then
                         For Each window As Microsoft.Office.Interop.Excel.Window In workbook.Windows
                             If window.Visible = False Then
+                                TraceHelp.FinTrace(Me.GetType.ToString, "IsHiddenWindow")
                                 Return True
                             End If
                         Next
@@ -199,6 +200,7 @@ Namespace Tools
                         If workbook.Name = workbookName Then
                             For Each window As Microsoft.Office.Interop.Excel.Window In workbook.Windows
                                 If window.Visible = False Then
+                                    TraceHelp.FinTrace(Me.GetType.ToString, "IsHiddenWindow")
                                     Return True
                                 End If
                             Next
@@ -289,7 +291,7 @@ Namespace Tools
                 End If
             Catch ex As Exception
             End Try
-            TraceHelp.FinTrace(Me.GetType.ToString, "simplifiedSigns")
+            TraceHelp.FinTrace(Me.GetType.ToString, "simplifiedFormula")
             Return formula
         End Function
 

@@ -204,6 +204,7 @@ Namespace Tools
                     If workbookName = "" Then
                         For Each w As Microsoft.Office.Interop.Excel.Window In CType(cl, Microsoft.Office.Interop.Excel.Workbook).Windows
                             If Not w.Visible Then
+                                TraceHelp.FinTrace(Me.GetType.ToString, "IsHiddenWindow")
                                 Return True
                             End If
                         Next
@@ -211,6 +212,7 @@ Namespace Tools
                         If CType(cl, Microsoft.Office.Interop.Excel.Workbook).Name = workbookName Then
                             For Each w As Microsoft.Office.Interop.Excel.Window In CType(cl, Microsoft.Office.Interop.Excel.Workbook).Windows
                                 If Not w.Visible Then
+                                    TraceHelp.FinTrace(Me.GetType.ToString, "IsHiddenWindow")
                                     Return True
                                 End If
                             Next

@@ -847,14 +847,13 @@ Friend Class AU4x6308
                     Return False
                 End If
 
-                ' An empty source cell has no value, so ToString fails and the call surfaces
-                ' as IsCorrectList_Error instead of returning False. Cell values are
-                ' lowercased, so "A" in a cell matches "a".
+                ' An empty source cell gives an empty entry, so the list fails the letter check.
+                ' Cell values are lowercased, so "A" in a cell matches "a".
                 Dim objCell As Microsoft.Office.Interop.Excel.Range
                 'Parcours des cellules
                 For Each objCell In objRange
                     'Ajout de la valeur dans la collection
-                    listValidation.Add(objCell.Value.ToString.ToLower)
+                    listValidation.Add(Convert.ToString(objCell.Value).ToLower)
                 Next
 
             Else

@@ -560,6 +560,7 @@ Friend Class AU4x6408
             EnfAU4x6403_TestComplete_Error.ErrorNumber = enuExceptionNumber.AU4x6408_TestComplete_Error
 
             Trace.TraceError("Error : " & EnfAU4x6403_TestComplete_Error.ToString)
+            Call TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw EnfAU4x6403_TestComplete_Error
         End Try
 
@@ -595,7 +596,6 @@ Friend Class AU4x6408
             End With
 
             srSerie = chart.SeriesCollection(2)
-            Call TraceHelp.DebutTrace(Me.GetType.ToString, "DataLabel2OK")
             ' HasDataLabels is tested first. When it is False the point loop is skipped.
             If srSerie.HasDataLabels = False Then
 

@@ -105,6 +105,7 @@ Friend Class AU4x6116
             userParameters = My.Component.PreInit.SaveUserParameters()
 
         Catch ex As TelbeFen.Common.Exceptions.WindowsApplicationException
+            Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
             Throw
         Catch ex As Exception
             Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase de pré - initialisation de la classe : ", Me.GetType.ToString()), ex)

@@ -337,6 +337,7 @@ Friend Class AU4x6214
             result.Message = MyBase.Resources.HtmlWellDone
         Catch oEx As WindowsApplicationException
             'rethrow
+            Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test")
             Throw
         Catch ex As Exception
             Dim oEx As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)

@@ -318,6 +318,7 @@ Friend Class AU4x6215
             End If
 
         Catch ex As WindowsApplicationException
+            TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw
 
         Catch ex As Exception

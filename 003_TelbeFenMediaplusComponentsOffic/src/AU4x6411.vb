@@ -514,6 +514,7 @@ Friend Class AU4x6411 : Inherits AssignedUnitModel
 
     Catch WindowsApplicationExceptionObj As WindowsApplicationException
 
+      TraceHelp.FinTrace(Me.GetType().ToString(), "Test")
       Throw
 
     Catch GeneralException As Exception

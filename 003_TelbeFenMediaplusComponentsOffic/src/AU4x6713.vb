@@ -106,6 +106,7 @@ Friend Class AU4x6713
         Catch ex As TelbeFen.Common.Exceptions.WindowsApplicationException
             ' This exception is already wrapped with its own error number, so it is rethrown
             ' unchanged. Wrapping it again would replace that number.
+            Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
             Throw
 
         Catch ex As Exception

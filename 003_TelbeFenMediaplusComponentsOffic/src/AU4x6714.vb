@@ -124,6 +124,7 @@ Friend Class AU4x6714
 
             ' Exceptions already of this type are rethrown as they are, keeping their own error
             ' number. Only other exceptions are wrapped with this phase's number.
+            TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
             Throw
 
         Catch ex As Exception

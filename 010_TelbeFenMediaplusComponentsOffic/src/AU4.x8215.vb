@@ -425,6 +425,7 @@ Friend Class AU4x8215
             End If
 
         Catch oException As TelbeFen.Common.Exceptions.WindowsApplicationException
+            Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw
 
         Catch oException As Exception

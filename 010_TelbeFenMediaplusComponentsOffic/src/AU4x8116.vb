@@ -96,6 +96,7 @@ Class AU4x8116
         Catch oExc As WindowsApplicationException
             ' A WindowsApplicationException is rethrown unchanged so that its own error number
             ' is kept.
+            TraceHelp.FinTrace([GetType]().ToString(), "PreInit")
             Throw
 
         Catch oExc As Exception

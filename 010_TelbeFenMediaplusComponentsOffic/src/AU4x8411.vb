@@ -466,6 +466,7 @@ Friend Class AU4x8411
             result.Message = Me.Resources.HtmlWellDone
 
         Catch excep As WindowsApplicationException
+            Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test")
             Throw
         Catch excp As Exception
             Dim applicationExep As New WindowsApplicationException _

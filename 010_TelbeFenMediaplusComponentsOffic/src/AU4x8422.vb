@@ -344,6 +344,7 @@ Friend Class AU4x8422
             End If
 
         Catch ex As WindowsApplicationException
+            Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
             Throw
         Catch ex As Exception
             Dim ApplicationException As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType().ToString(), ex)

@@ -89,6 +89,7 @@ Friend Class AU4x8606
 
             ' An exception already of this type keeps its own number and message instead of being
             ' wrapped a second time.
+            TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
             Throw
 
         Catch ex As Exception

@@ -116,6 +116,7 @@ Class AU4x8713
             ' Exceptions that are already WindowsApplicationException are rethrown unchanged,
             ' so their error number is kept. Only other exceptions are wrapped with this
             ' class's number.
+            TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
             Throw
         Catch tmpException As Exception
             Dim tmpNewException As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " + Me.GetType().ToString(), tmpException)

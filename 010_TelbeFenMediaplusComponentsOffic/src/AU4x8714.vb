@@ -121,6 +121,7 @@ Friend Class AU4x8714
             Me.savedUserParameters = V2016.Excel.AssignedUnits.My.Component.PreInit.SaveUserParameters()
 
         Catch exp As WindowsApplicationException
+            TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
             Throw
         Catch exp As Exception
             Dim wexp As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType().ToString, exp)

@@ -434,7 +434,7 @@ Friend Class AU4x6707
             Next
 
             'vérifie si le résultat est dans un tableau
-            If CBool(rgResults.HasArray) = False Then
+            If Not (TypeOf rgResults.HasArray Is Boolean AndAlso CBool(rgResults.HasArray)) Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")

@@ -460,10 +460,11 @@ Friend Class AU4x6713
             If Not TypeOf pioFeuil.Range("D4").Value Is Double Or _
                 Not TypeOf pioFeuil.Range("D5").Value Is Double Or _
                 Not TypeOf pioFeuil.Range("D6").Value Is Double Or _
-                Not Math.Round(pioFeuil.Range("D8").Value, 2) = 600 Or _
+                Not TypeOf pioFeuil.Range("D8").Value Is Double OrElse _
+                (Not Math.Round(pioFeuil.Range("D8").Value, 2) = 600 Or _
                 Not Math.Round(pioFeuil.Range("D4").Value, 2) = 116268.03 Or _
                 Not Math.Round(pioFeuil.Range("D5").Value, 2) = 0.04 Or _
-                Not Math.Round(pioFeuil.Range("D6").Value, 2) = 26 _
+                Not Math.Round(pioFeuil.Range("D6").Value, 2) = 26) _
             Then
 
                 ' A wrong or missing figure gives a score of 0 and a false state rather than

@@ -97,6 +97,7 @@ Friend Class AU4x6713
             '4
             result = My.Component.PreInit.HasSolver(Me.Resources)
             If Not result.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
+                Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return result
             End If
 

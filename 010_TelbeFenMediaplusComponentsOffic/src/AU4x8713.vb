@@ -106,6 +106,7 @@ Class AU4x8713
             ' userParameters is assigned only after this check passes. If PreInit returns
             ' here, it stays Nothing for RestoreUserParameters in TestComplete.
             If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return result
             End If
 

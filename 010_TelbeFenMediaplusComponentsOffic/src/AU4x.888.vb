@@ -78,6 +78,7 @@ Class AU4x888011
             ' block still runs.
             If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Le fichier HTML n'est pas présent dans le répertoire.
+                TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return readyState            ' Le fichier HTML n'est pas présent dans le répertoire.
             End If
 
@@ -339,6 +340,7 @@ Class AU4x888012
             ' MyBase.PreInit is skipped.
             If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Le fichier HTML n'est pas présent dans le répertoire.
+                TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return readyState            ' Le fichier HTML n'est pas présent dans le répertoire.
             End If
 

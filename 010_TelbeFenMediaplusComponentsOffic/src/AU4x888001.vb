@@ -80,6 +80,7 @@ Friend Class AU4x888001
             ' A missing file ends the phase with the not-ready state before any container is
             ' opened, and the base PreInit is not called.
             If lblnIsReady.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return lblnIsReady
             Else
                 My.Component.ApplicationManager.InitHtmlContainer(Me.Resources.Title)

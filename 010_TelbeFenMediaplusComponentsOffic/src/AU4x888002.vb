@@ -80,6 +80,7 @@ Friend Class AU4x888002
             ' If the file is missing, the not-ready state is returned before any container is
             ' opened, and the base PreInit is skipped.
             If lblnIsReady.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return lblnIsReady
             Else
                 My.Component.ApplicationManager.InitHtmlContainer(Me.Resources.Title)

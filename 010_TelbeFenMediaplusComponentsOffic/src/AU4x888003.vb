@@ -74,6 +74,7 @@ Friend Class AU4x888003
             ' A missing page returns its non-Good state immediately. The container is then
             ' never created and the base PreInit is skipped, although Finally still runs.
             If oRs.ReadyState <> AuC.ReadyState.enuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return oRs
             End If
 

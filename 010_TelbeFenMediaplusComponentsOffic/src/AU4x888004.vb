@@ -72,6 +72,7 @@ Friend Class AU4x888004
             ' A missing page ends PreInit here with its own state, without creating the
             ' container or calling the base PreInit.
             If oRs.ReadyState <> AuC.ReadyState.enuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return oRs
             End If
 

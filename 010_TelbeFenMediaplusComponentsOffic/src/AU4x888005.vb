@@ -79,6 +79,7 @@ Friend Class AU4x888005
             ' A missing page returns the not-ready state as it is, before any container is
             ' created and without calling MyBase.PreInit.
             If oReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return oReadyState
             End If
 

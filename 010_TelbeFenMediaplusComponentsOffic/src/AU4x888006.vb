@@ -78,6 +78,7 @@ Friend Class AU4x888006
             ' A missing page returns the not-ready state as it is, before any container is
             ' created and without calling MyBase.PreInit.
             If oReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return oReadyState
             End If
 

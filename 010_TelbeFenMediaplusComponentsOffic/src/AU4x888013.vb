@@ -57,6 +57,7 @@ Class AU4x888013
             ' A missing page returns its non-ready state at once. No window is created and the
             ' base PreInit is not called.
             If ReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return ReadyState
             End If
 

@@ -57,6 +57,7 @@ Class AU4x888014
             ' When the page is missing, its non-ready state is returned before any window is
             ' opened and without the base PreInit.
             If ReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return ReadyState
             End If
 

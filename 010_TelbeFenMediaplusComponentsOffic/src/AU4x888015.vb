@@ -52,6 +52,7 @@ Friend Class AU4x888015
             ' not-Ok state is returned as is, before the browser is created and without
             ' calling the base PreInit.
             If oReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                Call Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return oReadyState
             End If
 

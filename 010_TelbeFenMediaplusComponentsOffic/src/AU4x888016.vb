@@ -51,6 +51,7 @@ Friend Class AU4x888016
             ' values those keys hold in this unit's Resources. A not-Ok state is returned
             ' directly, so the browser is not created and the base PreInit is not called.
             If oReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                Call Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return oReadyState
             End If
 

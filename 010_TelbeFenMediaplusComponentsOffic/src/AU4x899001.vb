@@ -76,6 +76,7 @@ Friend Class AU4x899001
             ' found, so the HTML container is created only when the page exists.
             loReadyState = My.Component.PreInit.IsHtmlFileExist(loCommon.CombineUrl(Me.Paths.BaseAnimatedAusUri, Me.Resources.GetStringValue("Var_MES_Reference"), Me.Resources.GetBaseStringValue("HtmlContainer_FileName_MES")), Me.Resources)
             If loReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TelbeFen.Mediaplus.Components.Office.V2016.Excel.AssignedUnits.Tools.TraceHelp.FinTrace(MyBase.GetType.ToString(), "PreInit")
                 Return loReadyState
             Else
                 ' Init later sets the content path on this container, so Init depends on PreInit

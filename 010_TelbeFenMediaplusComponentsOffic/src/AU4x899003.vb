@@ -73,6 +73,7 @@ Friend Class AU4x899003
             ' On a non-Ok state the check result goes straight back to the caller, so the
             ' container is not created and the base PreInit is not reached.
             If IAResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return IAResult
             Else
                 ' The container is created here so that Init can set its content path and Test can

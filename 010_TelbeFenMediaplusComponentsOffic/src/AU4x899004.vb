@@ -79,6 +79,7 @@ Friend Class AU4x899004
             ' shown.
             Dim _Result As ReadyState = My.Component.PreInit.IsHtmlFileExist(strAnimatedAuDirectory, Me.Resources)
             If _Result.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return _Result
             End If
 

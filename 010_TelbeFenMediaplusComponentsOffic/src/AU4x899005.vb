@@ -67,6 +67,7 @@ Friend Class AU4x899005
 			' If the HTML file check is not Ok, that state is returned as is, the container is
 			' not initialised and the base PreInit is not called.
 			If l_epsReturnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+				TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
 				Return l_epsReturnValue
 			End If
 

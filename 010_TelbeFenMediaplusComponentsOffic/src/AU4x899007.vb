@@ -82,6 +82,7 @@ Friend Class AU4x899007
                ' Any state other than AutoAdvance is handed back unchanged. The HTML container is
                ' then not set up and the base PreInit is not called.
                If enuResult.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                   TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                    Return enuResult
                End If
                ' Initialisation du container Html

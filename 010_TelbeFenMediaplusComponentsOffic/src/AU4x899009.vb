@@ -84,6 +84,7 @@ Friend Class AU4x899009
             ' the base PreInit do not run; the Finally block still runs.
             If iodHtmlState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
+                TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return iodHtmlState
 
             End If

@@ -56,6 +56,7 @@ Friend Class AU4x899011
             ' Any result other than Success goes back to the caller as it is. The HTML container
             ' is then not initialised and MyBase.PreInit is not called.
             If oReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return oReadyState
             End If
 

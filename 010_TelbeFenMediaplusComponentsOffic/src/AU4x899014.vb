@@ -75,6 +75,7 @@ Friend Class AU4x899014
             ' Any state other than Ok goes back to the caller as it is, so the HTML container is
             ' not initialised and the base PreInit is not called.
             If cpcReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return cpcReadyState
             Else
                 ApplicationManager.InitHtmlContainer(Resources.Title)

@@ -85,6 +85,7 @@ Friend Class AU4x899015
             ' Any state other than Ok is handed back as is, so the HTML container is never mounted
             ' for a missing page.
             If CurrentReadyState.ReadyState <> ReadyState.enuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return CurrentReadyState
             End If
             'Permet de monter dynamiquement le container html :

@@ -65,6 +65,7 @@ Friend Class AU4x899017
             ' On a non-Ok state the method returns early, so the container is not initialised
             ' and MyBase.PreInit is not called.
             If (oState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
+                TraceHelp.FinTrace(MyBase.GetType().ToString(), "PreInit")
                 Return oState
             End If
 

@@ -65,6 +65,7 @@ Friend Class AU4x899018
 
             If (lRet.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 ' ' retourner lret
+                TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return lRet
             End If
 

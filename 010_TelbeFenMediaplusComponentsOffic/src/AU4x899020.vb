@@ -66,6 +66,7 @@ Class AU4x899020
             State = My.Component.PreInit.IsHtmlFileExist(Common.CombineUrl(Me.Paths.BaseAnimatedAusUri, Me.Resources.GetStringValue("Var_MES_Reference"), Me.Resources.GetBaseStringValue("HtmlContainer_FileName_MES")), Me.Resources)
             If State.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Le fichier html n'existe pas, on boucle
+                Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return State
             End If
             My.Component.ApplicationManager.InitHtmlContainer(Me.Resources.Title)

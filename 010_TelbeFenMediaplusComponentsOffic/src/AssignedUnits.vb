@@ -332,6 +332,7 @@ Friend Class AU4x888008
             ' A failed file check is returned unchanged, before the container is created and
             ' before the base PreInit.
             If oResult.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return oResult
             End If
 

@@ -85,6 +85,7 @@ Friend Class AU4x899019
             ' A failed page check is returned as is. Container setup and the base PreInit are
             ' then skipped.
             If ortsState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return ortsState
             End If
 

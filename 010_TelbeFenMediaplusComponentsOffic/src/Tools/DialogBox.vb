@@ -260,7 +260,7 @@ Namespace Tools
                 If IsWindowVisible(hwnd) Then
 
                     ' 4) Récupération du title de la window selon son handle
-                    strControlTitle = GetText(hwnd).ToLower().Trim().Replace(Convert.ToChar(146), Convert.ToChar(39)).Replace(Convert.ToChar(160), Convert.ToChar(32))
+                    strControlTitle = GetText(hwnd).ToLower().Trim().Replace(Convert.ToChar(146), Convert.ToChar(39)).Replace(ChrW(&H2019), Convert.ToChar(39)).Replace(Convert.ToChar(160), Convert.ToChar(32))
 
                     If strControlTitle <> "" Then
 
@@ -328,7 +328,7 @@ Namespace Tools
                 If IsWindowVisible(hwnd) Then
 
                     ' 4) Récupération du title de la window selon son handle
-                    strControlTitle = GetText(hwnd).ToLower().Trim().Replace(Convert.ToChar(146), Convert.ToChar(39)).Replace(Convert.ToChar(160), Convert.ToChar(32))
+                    strControlTitle = GetText(hwnd).ToLower().Trim().Replace(Convert.ToChar(146), Convert.ToChar(39)).Replace(ChrW(&H2019), Convert.ToChar(39)).Replace(Convert.ToChar(160), Convert.ToChar(32))
 
                     If strControlTitle <> "" Then
 
@@ -857,7 +857,7 @@ Namespace Tools
                 SendMessageTimeout(retW, 4100, New IntPtr(0), Nothing, 2UI, 1000UI, IntPtr.Zero)
 
                 ' Récupèrer le title de chaque enfant
-                Dim strText As String = GetText(retW).ToLower().Trim().Replace(Convert.ToChar(146), Convert.ToChar(39)).Replace(Convert.ToChar(160), Convert.ToChar(32))
+                Dim strText As String = GetText(retW).ToLower().Trim().Replace(Convert.ToChar(146), Convert.ToChar(39)).Replace(ChrW(&H2019), Convert.ToChar(39)).Replace(Convert.ToChar(160), Convert.ToChar(32))
 
                 ' Si tel est le cas vérifier si contient la chaine passée en 
                 ' argument
@@ -930,7 +930,7 @@ Namespace Tools
                 If IsWindowVisible(hwnd) Then
 
                     ' 4) Récupération du title de la window selon son handle
-                    strControlTitle = GetText(hwnd).ToLower().Trim().Replace(Convert.ToChar(146), Convert.ToChar(39)).Replace(Convert.ToChar(160), Convert.ToChar(32))
+                    strControlTitle = GetText(hwnd).ToLower().Trim().Replace(Convert.ToChar(146), Convert.ToChar(39)).Replace(ChrW(&H2019), Convert.ToChar(39)).Replace(Convert.ToChar(160), Convert.ToChar(32))
 
                     ' An untitled top-level window is skipped even when one of its children would
                     ' match.

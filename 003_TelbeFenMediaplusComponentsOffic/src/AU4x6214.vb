@@ -466,9 +466,9 @@ Friend Class AU4x6214
             Throw
         Catch ex As Exception
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "IsSheetsName214OK")
-            ' No error number is set here. Test catches this as a WindowsApplicationException
-            ' and rethrows it unchanged.
-            Throw New WindowsApplicationException("Une erreur est survenue durant la vérification du nom de feuilles du classeur de travail", ex)
+            ' Test catches this as a WindowsApplicationException and rethrows it unchanged, so
+            ' it carries the Test error number itself.
+            Throw New WindowsApplicationException("Une erreur est survenue durant la vérification du nom de feuilles du classeur de travail", ex) With {.ErrorNumber = enuExceptionNumber.AU4x6214_Test_Error}
         Finally
             oSheet = Nothing
         End Try

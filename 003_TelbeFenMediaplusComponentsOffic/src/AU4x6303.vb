@@ -488,6 +488,7 @@ Friend Class AU4x6303
             Throw
         Catch ex As Exception
             Dim wae As New WindowsApplicationException("Une erreur est survenue durant l'appel de la fonction IsCorrectRange de la classe : " & Me.GetType.ToString, ex)
+            wae.ErrorNumber = enuExceptionNumber.AU4x6303_Test_Error
             Trace.TraceError("Error : " & wae.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "IsCorrectRange")
             Throw wae

@@ -753,6 +753,7 @@ Friend Class AU4x6304
             Throw
         Catch lobjExcep As Exception
             Dim lobjExcepCIP As New WindowsApplicationException("Une erreur est survenue durant l'appel de la fonction IsCorrectRange de la classe : " & Me.GetType().ToString, lobjExcep)
+            lobjExcepCIP.ErrorNumber = enuExceptionNumber.AU4x6304_Test_Error
             Trace.TraceError("Error : " & lobjExcepCIP.ToString)
             FinTrace(Me.GetType().ToString, "IsCorrectRange")
             Throw lobjExcepCIP

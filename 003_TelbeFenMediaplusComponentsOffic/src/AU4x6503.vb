@@ -638,6 +638,7 @@ Friend Class AU4x6503
             Throw
         Catch ex As Exception
             Dim exFunctEx As New WindowsApplicationException("Une erreur est survenue durant la vérification de la fonction IsEmptyCell du point : " & Me.GetType.ToString, ex)
+            exFunctEx.ErrorNumber = enuExceptionNumber.AU4x6503_IsEmptyCell_Error
             Trace.TraceError("Error : " & exFunctEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "IsEmptyCell")
             Throw exFunctEx

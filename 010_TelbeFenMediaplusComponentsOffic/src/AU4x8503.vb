@@ -693,6 +693,7 @@ Friend Class AU4x8503
                 "Une erreur est survenue durant la vérification de la fonction IsEmptyCell du point : " _
                 & Me.GetType.ToString, _
                 ex)
+            wae.ErrorNumber = enuExceptionNumber.AU4x8503_IsEmptyCell_Error
             Trace.TraceError("Error : " & wae.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "IsEmptyCell")
             Throw wae

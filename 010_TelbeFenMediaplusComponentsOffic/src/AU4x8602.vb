@@ -511,10 +511,10 @@ Friend Class AU4x8602
             outils.TraceHelp.FinTrace(Me.GetType.ToString, "GetListObject")
             Throw
         Catch ex As Exception
-            ' No ErrorNumber is set here. This is thrown as a WindowsApplicationException, so
-            ' Test's first Catch rethrows it unchanged and it never gets the Test error
-            ' number.
+            ' Test's first Catch rethrows this WindowsApplicationException unchanged, so it
+            ' carries the Test error number itself.
             Dim windowsApplicationException As New WindowsApplicationException("Une erreur est survenue dans la fonction GetListObject de la classe : " & Me.GetType.ToString(), ex)
+            windowsApplicationException.ErrorNumber = enuExceptionNumber.AU4x8602_Test_Error
             Trace.TraceError("Error : " & windowsApplicationException.ToString())
             outils.TraceHelp.FinTrace(Me.GetType.ToString, "GetListObject")
             Throw windowsApplicationException

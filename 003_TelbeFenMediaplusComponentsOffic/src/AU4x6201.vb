@@ -550,12 +550,16 @@ Friend Class AU4x6201
 
         TraceHelp.DebutTrace(Me.GetType.ToString, "TestComplete")
 
-        ' The spelling language is restored before anything else, so it is put back even on
+        ' The spelling language is restored before anything else, so it is tried even on
         ' the early returns below.
         Try
 
             'restore saved user language
-            My.Component.ApplicationManager.Application.SpellingOptions.DictLang = userDictLang
+            Try
+                My.Component.ApplicationManager.Application.SpellingOptions.DictLang = userDictLang
+            Catch oEx As Exception
+
+            End Try
 
             'Execute all commons tasks of the TestComplete method for all components (Execute for all AU101 without exception)
             Dim ReadyState As ReadyState = My.Component.TestComplete.CommonTasks(Resources)

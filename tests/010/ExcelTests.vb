@@ -119,6 +119,22 @@ Public Class ExcelTests
     End Sub
 
     <Fact>
+    Public Sub WatchUnit_GivesFullScoreForTheOneWatchOnJ9()
+        Using run As New ExcelRun()
+            run.WritePracticeFile("Watch.xlsx", "Sales")
+            run.SetUnitStrings("AU4x8509", "File_SourceName_1", "Watch.xlsx", "File_DestinationName_1", "Watch.xlsx",
+                               "Html_Response_SRF", "Open the Watch Window")
+            run.StartUnits("4x8509")
+            Dim excel As Xl._Application = ExcelRun.Excel
+            excel.CommandBars("Watch Window").Visible = True
+            excel.Watches.Add(CType(excel.ActiveWorkbook.Sheets(1), Xl.Worksheet).Range("J9"))
+            run.Manager.TestCurrentAU()
+            Assert.DoesNotContain("Exception:", run.Output.ToString())
+            Assert.Equal(100, run.LastResult.Score)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Navigation_GoesToTheNextUnit_StartsAgain_AndQuitsOnlyWhenExcelIsNotBusy()
         Using run As New ExcelRun()
             SetAnimationUnit(run, "4x888001")

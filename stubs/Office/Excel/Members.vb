@@ -813,32 +813,12 @@ Namespace Global.Microsoft.Office.Interop.Excel
                 pioState.SetValue("HPageBreaks", value, a1, a2)
             End Set
         End Property
-        Public Property Outline(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("Outline", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("Outline", value, a1, a2)
-            End Set
-        End Property
         Public Property VPageBreaks(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
             Get
                 Return pioState.GetValue("VPageBreaks", Nothing, a1, a2)
             End Get
             Set(ByVal value As Object)
                 pioState.SetValue("VPageBreaks", value, a1, a2)
-            End Set
-        End Property
-    End Class
-
-    Partial Public Class _Worksheet
-        Private ReadOnly pioState As New StandInState()
-        Public Property Outline(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("Outline", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("Outline", value, a1, a2)
             End Set
         End Property
     End Class

@@ -55,6 +55,12 @@ Namespace Global.Microsoft.Office.Interop.Excel
         Public ReadOnly Property Comments As New Comments(Me)
         Public ReadOnly Property Tab As New Tab()
         Public ReadOnly Property PageSetup As New PageSetup()
+        Friend OutlineSummaryRow As XlSummaryRow = XlSummaryRow.xlSummaryBelow
+        Public ReadOnly Property Outline As Outline
+            Get
+                Return New Outline(Me)
+            End Get
+        End Property
         Public ReadOnly Property ListObjects As New ListObjects()
         Private ReadOnly pioChartObjects As New ChartObjects()
         Private ReadOnly pioPivotTables As New PivotTables()
@@ -235,6 +241,33 @@ Namespace Global.Microsoft.Office.Interop.Excel
                                                   x.Elements("Value").Select(Function(v) Convert.ChangeType(v.Value, Type.GetType(v.Attribute("Type").Value), Globalization.CultureInfo.InvariantCulture)).ToArray(), x.Attribute("Comment").Value)
             Next
         End Sub
+    End Class
+
+    ''' <summary>A sheet's outline: where its summary rows stand (below the detail, as Excel starts) and which row levels show.</summary>
+    Public Class Outline
+        Private ReadOnly pioSheet As _Worksheet
+
+        Friend Sub New(ByVal sheet As _Worksheet)
+            pioSheet = sheet
+        End Sub
+
+        Public Property SummaryRow As XlSummaryRow
+            Get
+                Return pioSheet.OutlineSummaryRow
+            End Get
+            Set(ByVal v As XlSummaryRow)
+                pioSheet.OutlineSummaryRow = v
+            End Set
+        End Property
+
+        ''' <summary>Hides the rows grouped deeper than RowLevels and shows the others.</summary>
+        Public Function ShowLevels(Optional ByVal RowLevels As Object = Nothing, Optional ByVal ColumnLevels As Object = Nothing) As Object
+            If RowLevels Is Nothing Then Return True
+            For Each key As String In pioSheet.LineFormats.Keys.Where(Function(k) k.StartsWith("R") AndAlso k.EndsWith("OutlineLevel")).ToList()
+                pioSheet.LineFormats(key.Replace("OutlineLevel", "Hidden")) = CInt(pioSheet.LineFormats(key)) > CInt(RowLevels)
+            Next
+            Return True
+        End Function
     End Class
 
     Public Class Worksheet

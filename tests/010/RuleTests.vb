@@ -78,6 +78,24 @@ Public Class RuleTests
     End Sub
 
     <Fact>
+    Public Sub OutlineUnit_GivesNoScoreForAWrongGroupingWithSummaryRowsAbove()
+        Using run As New ExcelRun()
+            run.WritePracticeFile("Outline.xlsx", "Sales")
+            run.SetUnitStrings("AU4x8504", "File_SourceName_1", "Outline.xlsx", "File_DestinationName_1", "Outline.xlsx",
+                               "Html_Response_B", "Group each region's rows")
+            run.StartUnits("4x8504")
+            Dim sheet As Xl.Worksheet = CType(ExcelRun.Excel.ActiveWorkbook.Sheets(1), Xl.Worksheet)
+            sheet.Outline.SummaryRow = Xl.XlSummaryRow.xlSummaryAbove
+            For r As Integer = 4 To 21
+                CType(sheet.Rows(r), Xl.Range).OutlineLevel = 2
+            Next
+            run.Manager.TestCurrentAU()
+            Assert.Equal(0, run.LastResult.Score)
+            Assert.Equal("Group each region's rows", run.LastResult.Message)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Paths_PlaceTheWorkInTheDocumentsAndTheTemplatesInExcelsPersonalTemplates()
         Using run As New ExcelRun()
             SetGoToCellStrings(run)

@@ -340,7 +340,7 @@ Friend Class AU2x8309
             ' Slide 2 of the presentation is indexed with the position found in PreTest.
             i = returnShape.ShapeIndex
             'Pour les lignes
-            If presentation.Slides(2).Shapes(i).Line.Transparency = 1 Then
+            If presentation.Slides(2).Shapes(i).Line.Visible = Core.MsoTriState.msoFalse OrElse presentation.Slides(2).Shapes(i).Line.Transparency = 1 Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_A")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")

@@ -229,6 +229,7 @@ Friend Class AU2x8316
     ''' Tags the shapes on slide 1 and records where the three squares start.
     ''' </summary>
     Overrides Function InitComplete() As AssignedUnit.ReadyState
+        Tools.Tracehelp.DebutTrace(Me.GetType().ToString, "InitComplete")
 
         Try
 

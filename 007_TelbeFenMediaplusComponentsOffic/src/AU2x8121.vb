@@ -370,6 +370,7 @@ Friend Class AU2x8121
                 If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None OrElse state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.CancelWithComment Then
                     Dim res As AssignedUnit.ReadyState = TestComplete_c.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                        TestComplete_c.RestoreParamApplication(userParameters)
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return res
                     End If

@@ -429,6 +429,7 @@ Friend Class AU2x6315
                     ' Fermer tous les fichiers contenus dans les dossiers de travail et de modèles
                     Dim closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
                     If (closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
+                        My.Component.TestComplete.RestoreParamApplication(Me.savedUserParameters)
                         Tracehelp.FinTrace([GetType]().ToString, "TestComplete")
                         Return closeState
                     End If

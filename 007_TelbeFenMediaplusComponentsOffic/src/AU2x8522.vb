@@ -241,7 +241,7 @@ Friend Class AU2x8522
         'Init des objects
         Dim objSSS As Microsoft.Office.Interop.PowerPoint.NamedSlideShow = Nothing
         ' This array is replaced by objSSS.SlideIDs further down. The checks below read
-        ' positions 1 to 4, and CorrectSlides also starts at index 1.
+        ' positions 1 to 4, and CorrectSlides reads every position.
         Dim slidesId(4) As Object
         Tracehelp.DebutTrace(Me.GetType.ToString, "Test")
         ' The result is assigned before any check, so every return path hands back a Result
@@ -431,7 +431,7 @@ Friend Class AU2x8522
         Dim cpt As Integer = 0
         Tracehelp.DebutTrace(Me.GetType.ToString, "CorrectSlides")
         Try
-            For i = 1 To vTab.Length - 1
+            For i = LBound(vTab) To UBound(vTab)
                 ' Each element that resolves to slide 1, 2, 5 or 7 adds one. Because
                 ' duplicates are rejected earlier, cpt = 4 means the show holds exactly those
                 ' four slides in any order. For example, slides 1, 2, 3, 7 give cpt = 3, which

@@ -345,13 +345,15 @@ Friend Class AU2x8605
 
 			' A presentation can be open with no window. A window is created so that a caption
 			' can be read.
-			If oPresentation.Windows.Count = 0 Then
+			Dim isWindowAdded As Boolean = oPresentation.Windows.Count = 0
+			If isWindowAdded Then
 				ppDocument = oPresentation.NewWindow()
 				ppDocument.WindowState = Ppt.PpWindowState.ppWindowMinimized
 			Else
 				ppDocument = oPresentation.Windows(1)
 			End If
 			sCaptionWindows = ppDocument.Caption
+			If isWindowAdded Then ppDocument.Close()
 
 			' Only a presentation that this method opened is closed. A presentation the
 			' learner already had open stays open.

@@ -94,7 +94,7 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2016.Powerpoint.AssignedU
             activeWindow.View.GotoSlide(iNumActiveSlide)
             If bZoom Then
                 'Positionnement du mode de zoom sur le mode de page entière
-                activeWindow.View.ZoomToFit = MsoTriState.msoCTrue
+                activeWindow.View.ZoomToFit = MsoTriState.msoTrue
             End If
 
             activeWindow = Nothing

@@ -190,7 +190,7 @@ Public Class Manager
     Protected Overrides Sub ResumeApplicationLayout()
         Tracehelp.DebutTrace([GetType]().ToString(), "ResumeApplicationLayout")
         Try
-        Catch ex As Exception
+        Finally
             Tracehelp.FinTrace([GetType]().ToString(), "ResumeApplicationLayout")
         End Try
     End Sub
@@ -202,7 +202,7 @@ Public Class Manager
     Protected Overrides Sub SuspendApplicationLayout()
         Tracehelp.DebutTrace([GetType]().ToString(), "SuspendApplicationLayout")
         Try
-        Catch ex As Exception
+        Finally
             Tracehelp.FinTrace([GetType]().ToString(), "SuspendApplicationLayout")
         End Try
     End Sub

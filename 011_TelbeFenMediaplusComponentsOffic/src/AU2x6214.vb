@@ -568,11 +568,11 @@ Friend Class AU2x6214
                 If _ReadyState.ReadyState = ReadyState.EnuReadyState.None Then
                     ' Files in the working and template folders are closed only when the state is
                     ' Failed. Any other non-Ok state skips this step.
-                    _ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Resources), Me.Paths.TemplateFolder(Resources), Resources)
-                    If _ReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                    Dim closeState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Resources), Me.Paths.TemplateFolder(Resources), Resources)
+                    If closeState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         My.Component.TestComplete.RestoreParamApplication(Me.userParameters)
                         Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
-                        Return _ReadyState
+                        Return closeState
                     End If
 
                 End If

@@ -98,6 +98,7 @@ Friend Class AU2x6404
             Throw globalEx
         End Try
 
+        Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
         Return MyBase.PreInit()
     End Function
 
@@ -236,6 +237,7 @@ Friend Class AU2x6404
 
             ready = comp.PreTest.SeriesGraph(Resources, presentation, Paths)
             If ready.ReadyState <> a1.ReadyState.EnuReadyState.Ok Then
+                Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ready
             End If
 

@@ -89,9 +89,11 @@ Namespace Tools
             Dim oChildrenArray(oAccContainer.accChildCount) As Object
 
             Tracehelp.DebutTrace("UIManager", "getAccessibleChildrenList")
-            lResult = AccessibleChildren(oAccContainer, lStart, oAccContainer.accChildCount, oChildrenArray, oObtained)
-
-            Tracehelp.FinTrace("UIManager", "getAccessibleChildrenList")
+            Try
+                lResult = AccessibleChildren(oAccContainer, lStart, oAccContainer.accChildCount, oChildrenArray, oObtained)
+            Finally
+                Tracehelp.FinTrace("UIManager", "getAccessibleChildrenList")
+            End Try
             Return oChildrenArray
         End Function
 
@@ -184,7 +186,12 @@ Namespace Tools
 
             ' Nothing entries in this list fail IsComObject and fall through to the simple-element
             ' branch.
-            ChildList = getAccessibleChildrenList(parent)
+            Try
+                ChildList = getAccessibleChildrenList(parent)
+            Catch
+                Tracehelp.FinTrace(Me.GetType.ToString, "FindAccessibleItem")
+                Throw
+            End Try
             For i As Integer = 0 To ChildList.Length - 1
                 ' Each child has its own Try, so a child that throws while its name or child count
                 ' is read is skipped and the search goes on.

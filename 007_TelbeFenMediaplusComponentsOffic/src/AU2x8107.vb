@@ -348,11 +348,11 @@ Friend Class AU2x8107
                 If BaseReadyState.ReadyState <> ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     ' The same folder cleanup is also done on the normal path below, after the
                     ' application parameters are restored.
-                    BaseReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If BaseReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                    Dim closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
+                    If closeState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
-                        Return BaseReadyState
+                        Return closeState
                     End If
                 End If
                 My.Component.TestComplete.RestoreParamApplication(userParameters)

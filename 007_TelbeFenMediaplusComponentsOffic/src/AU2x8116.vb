@@ -458,11 +458,11 @@ Friend Class AU2x8116
                 If result.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
 
                     ' Close jalralor files
-                    result = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                    Dim closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
+                    If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         My.Component.TestComplete.RestoreParamApplication(savedUserParameters)
                         Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
-                        Return result
+                        Return closeState
                     End If
                 End If
 

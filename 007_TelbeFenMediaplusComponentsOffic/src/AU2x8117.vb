@@ -274,11 +274,11 @@ Friend Class AU2x8117
     ' skips that step and just restores the application settings and returns. Presentation
     ' settings are not restored on this path.
     If readyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
-     readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-     If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+     Dim closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
+     If closeState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
       My.Component.TestComplete.RestoreParamApplication(userParameters)
       Tracehelp.FinTrace(Me.GetType.ToString, System.Reflection.MethodInfo.GetCurrentMethod().Name)
-      Return readyState
+      Return closeState
      End If
     End If
     My.Component.TestComplete.RestoreParamApplication(userParameters)

@@ -386,8 +386,8 @@ Class AU2x8204
 			If clsReadyState.ReadyState <> Plugin.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				' If Context is Content, Architecture, Application
 				If clsReadyState.ReadyState = Plugin.AssignedUnit.ReadyState.EnuReadyState.None Then
-					clsReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-					If clsReadyState.ReadyState <> Plugin.AssignedUnit.ReadyState.EnuReadyState.Ok Then My.Component.TestComplete.RestoreParamApplication(userParameters) : Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete") : Return clsReadyState
+					Dim closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+					If closeState.ReadyState <> Plugin.AssignedUnit.ReadyState.EnuReadyState.Ok Then My.Component.TestComplete.RestoreParamApplication(userParameters) : Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete") : Return closeState
 				End If
 
 				'restore state of application

@@ -377,12 +377,12 @@ Friend Class AU2x8306
                 If result.ReadyState = ReadyState.EnuReadyState.None Then
                     ' Only NotReady triggers closing the folder files. Any other failing state
                     ' goes straight to restoring application settings.
-                    result = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), _
+                    Dim closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), _
                                                                                  Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-                    If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                    If closeState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         My.Component.TestComplete.RestoreParamApplication(Me.savedParameters)
                         Tools.Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
-                        Return result
+                        Return closeState
                     End If
                 End If
                 My.Component.TestComplete.RestoreParamApplication(Me.savedParameters)

@@ -359,11 +359,11 @@ Friend Class AU2x8312
                 ' application settings and returns that result, and RestoreParamPresentation is
                 ' not called on this path.
                 If res.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
-                    res = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-                    If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                    Dim closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+                    If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
-                        Return res
+                        Return closeState
                     End If
                 End If
                 My.Component.TestComplete.RestoreParamApplication(userParameters)

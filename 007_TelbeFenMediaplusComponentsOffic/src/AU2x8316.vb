@@ -591,14 +591,14 @@ Friend Class AU2x8316
                 ' restored and CommonTasks' state is returned.
                 If returnState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
 
-                    returnState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
+                    Dim closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
 
-                    If returnState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                    If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                         My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
 
-                        Return returnState
+                        Return closeState
 
                     End If
 

@@ -354,16 +354,16 @@ Friend Class AU2x8321
 
             If rsReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 If rsReturn.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
-                    rsReturn = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources),
+                    Dim closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources),
                                                                                    Paths.TemplateFolder(Resources),
                                                                                    Resources)
 
                     ' If closing fails, the application settings are restored before its state is
                     ' returned.
-                    If rsReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                    If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
-                        Return rsReturn
+                        Return closeState
                     End If
                 End If
 

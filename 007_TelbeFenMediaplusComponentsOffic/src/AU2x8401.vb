@@ -338,11 +338,11 @@ Friend Class AU2x8401
             ' fails. Presentation settings are not restored on this path.
             If readyTaskResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 If readyTaskResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
-                    readyTaskResult = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If readyTaskResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                    Dim closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
+                    If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         My.Component.TestComplete.RestoreParamApplication(appUserParameters)
                         Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
-                        Return readyTaskResult
+                        Return closeState
                     End If
                 End If
 

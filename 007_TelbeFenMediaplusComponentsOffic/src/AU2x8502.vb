@@ -490,11 +490,11 @@ Friend Class AU2x8502
 				' On every other non-READY path, only application parameters are restored before
 				' returning.
 				If r.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
-					r = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-					If r.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+					Dim closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+					If closeState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 						My.Component.TestComplete.RestoreParamApplication(userParameters)
 						Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
-						Return r
+						Return closeState
 					End If
 				End If
 

@@ -372,11 +372,11 @@ Class AU2x8506
       If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
         If oReadyState.ReadyState = ReadyState.EnuReadyState.None Then
           ' On ferme tous les classeurs ouvert sur le client JALRALOR
-          oReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-          If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
+          Dim closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
+          If closeState.ReadyState <> ReadyState.EnuReadyState.Ok Then
             My.Component.TestComplete.RestoreParamApplication(userParameters)
             Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
-            Return oReadyState
+            Return closeState
           End If
         End If
         ' On remet les paramétres de l'utilisateur

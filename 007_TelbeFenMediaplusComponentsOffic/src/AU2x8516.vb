@@ -824,12 +824,12 @@ Class AU2x8516
                 ' CloseWorkingFile are not reached on this path.
                 If ret.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
 
-                    ret = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(MyBase.Resources), Paths.TemplateFolder(MyBase.Resources), MyBase.Resources)
+                    Dim closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(MyBase.Resources), Paths.TemplateFolder(MyBase.Resources), MyBase.Resources)
 
-                    If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                    If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         My.Component.TestComplete.RestoreParamApplication(savedUserParameters)
                         Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
-                        Return ret
+                        Return closeState
                     End If
 
 

@@ -408,11 +408,11 @@ Friend Class AU2x8605
 			If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
 
 				If oReadyState.ReadyState = ReadyState.EnuReadyState.None Then
-					oReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-					If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
+					Dim closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+					If closeState.ReadyState <> ReadyState.EnuReadyState.Ok Then
 						My.Component.TestComplete.RestoreParamApplication(oUserParameters)
 						Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
-						Return oReadyState
+						Return closeState
 					End If
 				End If
 

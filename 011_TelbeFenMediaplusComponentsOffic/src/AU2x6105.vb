@@ -516,11 +516,11 @@ Friend Class AU2x6105
                 ' goes straight to restoring the application parameters.
                 If (oCurrState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None) Then
 
-                    oCurrState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-                    If oCurrState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                    Dim closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+                    If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
-                        Return oCurrState
+                        Return closeState
                     End If
 
                 End If

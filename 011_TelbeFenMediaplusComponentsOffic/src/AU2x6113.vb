@@ -389,11 +389,11 @@ Friend Class AU2x6113
             ' returned.
             If Not state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
-                    state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If Not state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                    Dim closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
+                    If Not closeState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
-                        Return state
+                        Return closeState
                     End If
                 End If
 

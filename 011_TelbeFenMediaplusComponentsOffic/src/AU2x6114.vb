@@ -565,13 +565,13 @@ Friend Class AU2x6114
                 If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
 
                     'Ferme le fichier dans le dossier source
-                    state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
+                    Dim closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
 
                     'On quitte si on a un problème
-                    If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                    If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         My.Component.TestComplete.RestoreParamApplication(Me.userParameters)
                         Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
-                        Return state
+                        Return closeState
                     End If
                 End If
 

@@ -513,11 +513,11 @@ Class AU2x6210
             readyStateResult = My.Component.TestComplete.CommonTasks(resources)
             If readyStateResult.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 If readyStateResult.ReadyState = ReadyState.EnuReadyState.None Then
-                    readyStateResult = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(resources), Paths.TemplateFolder(resources), resources)
-                    If readyStateResult.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                    Dim closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(resources), Paths.TemplateFolder(resources), resources)
+                    If closeState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         My.Component.TestComplete.RestoreParamApplication(userParameters)
                         tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
-                        Return readyStateResult
+                        Return closeState
                     End If
                 End If
                 My.Component.TestComplete.RestoreParamApplication(userParameters)

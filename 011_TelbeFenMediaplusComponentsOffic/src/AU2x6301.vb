@@ -347,11 +347,11 @@ Friend Class AU2x6301
             ' unchanged after the application settings are restored.
             If isAppInstalled.ReadyState <> pb.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 If isAppInstalled.ReadyState = pb.AssignedUnit.ReadyState.EnuReadyState.None Then
-                    isAppInstalled = cp.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If isAppInstalled.ReadyState <> pb.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                    Dim closeState = cp.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
+                    If closeState.ReadyState <> pb.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         cp.TestComplete.RestoreParamApplication(userParameters)
                         at.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
-                        Return isAppInstalled
+                        Return closeState
                     End If
                 End If
                 cp.TestComplete.RestoreParamApplication(userParameters)

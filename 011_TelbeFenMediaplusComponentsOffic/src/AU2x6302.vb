@@ -435,11 +435,11 @@ Friend Class AU2x6302
                 ' and the presentation settings, working file and other files are not handled
                 ' on this path.
                 If returnValues.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
-                    returnValues = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If returnValues.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                    Dim closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
+                    If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         My.Component.TestComplete.RestoreParamApplication(savedUserParameters)
                         Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
-                        Return returnValues
+                        Return closeState
                     End If
                 End If
 

@@ -345,11 +345,11 @@ Friend Class AU2x6305
                 If lrsReturn.ReadyState = ReadyState.EnuReadyState.None Then
                     ' Close working file and files which are opened in template folders
                     ' and in working folder
-                    lrsReturn = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-                    If lrsReturn.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                    Dim closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+                    If closeState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         My.Component.TestComplete.RestoreParamApplication(userParams)
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
-                        Return lrsReturn
+                        Return closeState
                     End If
                 End If
                 ' User parameters

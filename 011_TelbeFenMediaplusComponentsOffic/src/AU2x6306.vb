@@ -386,12 +386,12 @@ Friend Class AU2x6306
                 ' state is returned.
                 If returnValue.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     'if hidden we need to check if other application are open.
-                    returnValue = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+                    Dim closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
 
-                    If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                    If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
-                        Return returnValue
+                        Return closeState
                     End If
                 End If
 

@@ -549,11 +549,11 @@ Friend Class AU2x6311
                     '--------------------------------------------------------
                     ' 7 Ferme tous les fichiers ouverts dans les dossiers de travail
                     '--------------------------------------------------------
-                    objReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-                    If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                    Dim closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+                    If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Call My.Component.TestComplete.RestoreParamApplication(Me.userParameters)
                         Tracehelp.FinTrace(Me.GetType.ToString(), methodName)
-                        Return objReadyState
+                        Return closeState
                     End If
                 End If
                 ' Application parameters are restored on every early exit from CommonTasks,

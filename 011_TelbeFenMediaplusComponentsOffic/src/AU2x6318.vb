@@ -472,18 +472,17 @@ Friend Class AU2x6318
             '--> Fermeture des fichiers
             readyState = My.Component.TestComplete.CommonTasks(Me.Resources)
             If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                ' If CommonTasks returns Cancel, readyState is replaced by the result of closing
-                ' the folder files. When that succeeds, Ok is returned here without the remaining
-                ' closing steps. Any other non-Ok state is returned unchanged after the parameters
-                ' are restored.
+                ' If CommonTasks returns None, the folder files are closed first, and a failed
+                ' close returns its own state. Otherwise the CommonTasks state is returned after the
+                ' parameters are restored, without the remaining closing steps.
                 If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     ' Note : Utile uniquement si vous ne souhaiter pas afficher une zone de dialogue indiquant les fichiers dans lesquels vous 
                     ' avez trouvé des erreurs.
-                    readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-                    If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                    Dim closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+                    If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         My.Component.TestComplete.RestoreParamApplication(Me.userParameters)
                         Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
-                        Return readyState
+                        Return closeState
                     End If
                 End If
 

@@ -372,11 +372,11 @@ Friend Class AU2x6319
                 ' Otherwise the settings are restored and the original failed state is
                 ' returned.
                 If objReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
-                    objReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-                    If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                    Dim closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+                    If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         My.Component.TestComplete.RestoreParamApplication(Me.userParameters)
                         Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
-                        Return objReadyState
+                        Return closeState
                     End If
                 End If
                 My.Component.TestComplete.RestoreParamApplication(Me.userParameters)

@@ -342,15 +342,15 @@ Friend Class AU2x6320
                 If (readyState.ReadyState = ReadyState.EnuReadyState.None) Then
 
                     ' On a timeout, all files in the working and template folders are closed. If
-                    ' that succeeds, readyState is now Ok and is returned below, so
+                    ' that succeeds, readyState is returned below, so
                     ' RestoreParamPresentation, CloseWorkingFile, QuitAppForHiddenPresentation,
                     ' FinalTasks and the base TestComplete are all skipped.
-                    readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
+                    Dim closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
 
-                    If readyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                    If closeState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tracehelp.FinTrace(methodeName, "TestComplete")
-                        Return readyState
+                        Return closeState
                     End If
 
 

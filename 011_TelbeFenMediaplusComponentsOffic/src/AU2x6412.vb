@@ -499,12 +499,12 @@ Class AU2x6412
                 'Modify Application State Properties which are not common 
                 If objReadyState.ReadyState = ReadyState.EnuReadyState.None Then
 
-                    objReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
+                    Dim closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
 
-                    If objReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                    If closeState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         My.Component.TestComplete.RestoreParamApplication(objUserParameters)
                         Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
-                        Return objReadyState
+                        Return closeState
                     End If
 
                 End If

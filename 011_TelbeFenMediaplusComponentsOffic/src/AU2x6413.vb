@@ -421,11 +421,11 @@ Friend Class AU2x6413
             ' settings are not restored on this path.
             If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 If state.ReadyState = ReadyState.EnuReadyState.None Then
-                    state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)
-                    If state.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                    Dim closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)
+                    If closeState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         My.Component.TestComplete.RestoreParamApplication(Me.userParameters)
                         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
-                        Return state
+                        Return closeState
                     End If
                 End If
                 'Restaurer les parametres de l'application

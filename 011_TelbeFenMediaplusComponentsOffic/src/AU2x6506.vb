@@ -381,11 +381,11 @@ Friend Class AU2x6506
                 ' Only a Failed state triggers the folder-wide close. Any other non-Ok state
                 ' goes straight to restoring application settings.
                 If RtState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
-                    RtState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-                    If RtState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                    Dim closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+                    If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
-                        Return RtState
+                        Return closeState
                     End If
                 End If
                 ' On this early path presentation settings are not restored, only application

@@ -426,11 +426,11 @@ Friend Class AU2x6508
             ' returning. A Ko state also closes every file in the work and template folders first.
             If retour.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 If retour.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
-                    retour = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-                    If retour.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                    Dim closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+                    If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tools.Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
-                        Return retour
+                        Return closeState
                     End If
                 End If
 

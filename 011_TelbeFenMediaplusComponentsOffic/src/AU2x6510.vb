@@ -386,11 +386,11 @@ Friend Class AU2x6510
 
                     ' A non-Ready result here returns at once, after the application settings
                     ' are restored.
-                    Result = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If Result.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                    Dim closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
+                    If closeState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         My.Component.TestComplete.RestoreParamApplication(userParameters)
                         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
-                        Return Result
+                        Return closeState
                     End If
                 End If
 

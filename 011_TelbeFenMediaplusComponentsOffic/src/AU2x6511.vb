@@ -403,11 +403,11 @@ Friend Class AU2x6511
                 ' closing fails, the settings are restored and the method returns its state.
                 If ios.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     ' On ferme les fichiers ouverts dans jalralor qui peuvent rester ouvert si l'utilisateur a refusé le filerecovery.
-                    ios = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If ios.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                    Dim closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
+                    If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         My.Component.TestComplete.RestoreParamApplication(Me.userParameters)
                         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
-                        Return ios
+                        Return closeState
                     End If
                 End If
                 ' On retourne les paramètres applicatifs avant la sortie du testcomplete.

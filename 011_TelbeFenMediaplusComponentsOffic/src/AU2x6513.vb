@@ -485,12 +485,12 @@ Friend Class AU2x6513
             If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Ferme tous les fichiers se trouvant dans le dossier JALRALOR sur le disque
                 If rs.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
-                    rs = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+                    Dim closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
 
-                    If rs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                    If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Components.Office.V2013.Powerpoint.AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
-                        Return rs
+                        Return closeState
                     End If
 
                 End If

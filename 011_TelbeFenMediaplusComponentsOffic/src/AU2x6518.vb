@@ -570,11 +570,11 @@ Friend Class AU2x6518
 				' user's application settings are restored. The method then returns CommonTasks'
 				' state without going through the normal cleanup below.
 				If (readyState.ReadyState = ReadyState.EnuReadyState.None) Then
-					readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-					If (readyState.ReadyState <> ReadyState.EnuReadyState.Ok) Then
+					Dim closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Resources), Paths.TemplateFolder(Resources), Resources)
+					If (closeState.ReadyState <> ReadyState.EnuReadyState.Ok) Then
 						My.Component.TestComplete.RestoreParamApplication(userParameters)
 						Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
-						Return readyState
+						Return closeState
 					End If
 				End If
 

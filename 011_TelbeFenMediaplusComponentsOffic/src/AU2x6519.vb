@@ -459,11 +459,11 @@ Friend Class AU2x6519
             enuReturn = My.Component.TestComplete.CommonTasks(Resources)
             If enuReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 If enuReturn.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.None Then
-                    enuReturn = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-                    If enuReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                    Dim closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+                    If closeState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
-                        Return enuReturn
+                        Return closeState
                     End If
                 End If
                 My.Component.TestComplete.RestoreParamApplication(userParameters)

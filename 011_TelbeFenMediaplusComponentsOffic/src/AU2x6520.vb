@@ -608,15 +608,15 @@ Friend Class AU2x6520
                 ' restored. Other values other than 1 skip the close.
                 If CBool(readyState.ReadyState) = False Then
 
-                    readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
+                    Dim closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
 
-                    If readyState.ReadyState <> 1 Then
+                    If closeState.ReadyState <> 1 Then
 
                         My.Component.TestComplete.RestoreParamApplication(userParameters)
                         'Trace du résultat et retour du statut
                         Tracehelp.FinTrace(Me.[GetType]().ToString(), "TestComplete")
 
-                        Return readyState
+                        Return closeState
 
                     End If
 

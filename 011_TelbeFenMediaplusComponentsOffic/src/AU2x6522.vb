@@ -436,11 +436,11 @@ Friend Class AU2x6522
             If ReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 'check if OK to restore param PowerPoint
                 If ReadyState.ReadyState = ReadyState.EnuReadyState.None Then
-                    ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Resources), Me.Paths.TemplateFolder(Resources), Me.Resources)
-                    If ReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                    Dim closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Resources), Me.Paths.TemplateFolder(Resources), Me.Resources)
+                    If closeState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
-                        Return ReadyState
+                        Return closeState
                     End If
                 End If
                 My.Component.TestComplete.RestoreParamApplication(userParameters)

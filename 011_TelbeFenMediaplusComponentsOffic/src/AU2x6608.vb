@@ -423,18 +423,18 @@ Friend Class AU2x6608
                 ' WhatIsDone is the only non-Ok state that gets a cleanup pass over the
                 ' destination and template folders.
                 If pREady.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
-                    pREady = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-                    If pREady.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                    Dim closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+                    If closeState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         My.Component.TestComplete.RestoreParamApplication(Me.userParameters)
                         Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
-                        Return pREady
+                        Return closeState
                     End If
                 End If
 
                 ' On this path only the application parameters are restored, not the presentation
-                ' parameters. If the folder cleanup returned Ok, pREady is now Ok, and the phase
-                ' returns Ok without closing the working file, quitting for the hidden
-                ' presentation, running FinalTasks or calling the base TestComplete.
+                ' parameters, and the CommonTasks state is returned without closing the working
+                ' file, quitting for the hidden presentation, running FinalTasks or calling the
+                ' base TestComplete.
                 My.Component.TestComplete.RestoreParamApplication(Me.userParameters)
                 Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return pREady

@@ -445,11 +445,11 @@ Friend Class AU2x6205
 
                 If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     'Fermer le document source pour libérer le fichier 'response'
-                    state = Office.V2013.Powerpoint.AssignedUnits.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                    Dim closeState = Office.V2013.Powerpoint.AssignedUnits.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
+                    If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Office.V2013.Powerpoint.AssignedUnits.My.Component.TestComplete.RestoreParamApplication(savedParameters)
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
-                        Return state
+                        Return closeState
                     End If
                 End If
                 'Restauration de l'environnement utilisateur

@@ -147,6 +147,22 @@ Public Class PowerPoint2013Tests
     End Sub
 
     <Fact>
+    Public Sub FinalUnit_WantsThePresentationMarkedFinalAndRestoresTheFolders()
+        Using run As New PowerPoint2013Run()
+            Using key As RegistryKey = Registry.CurrentUser.CreateSubKey(RecentFolders)
+                key.SetValue("Default", "/home/learner/Slides")
+            End Using
+            run.WritePractice(5)
+            run.SetUnitStrings("AU2x6610", "Html_Response_A", "Mark it as final")
+            run.StartUnits("2x6610")
+            PowerPoint2013Run.PowerPoint.ActivePresentation.Final = True
+            run.Manager.TestCurrentAU()
+            Assert.Equal(100, run.LastResult.Score)
+            Assert.Equal("/home/learner/Slides", Registry.CurrentUser.OpenSubKey(RecentFolders).GetValue("Default"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub PreTest_AsksToWaitWhilePowerPointIsBusyAndToStartAgainWhenSlidesWereAdded()
         Using run As New PowerPoint2013Run()
             StartSlideShowUnit(run)

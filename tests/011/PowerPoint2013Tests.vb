@@ -163,6 +163,24 @@ Public Class PowerPoint2013Tests
     End Sub
 
     <Fact>
+    Public Sub OutlineUnit_WantsAVisibleThreePointDashedOutline()
+        Using run As New PowerPoint2013Run()
+            run.WritePractice(4)
+            run.SetUnitStrings("AU2x6309", "Var_TagLine", "JALRALOR1", "Html_Response_A", "Show the outline", "Html_Response_B", "Make it 3 points", "Html_Response_C", "Make it dashed")
+            run.StartUnits("2x6309")
+            For Each visible As Microsoft.Office.Core.MsoTriState In {Microsoft.Office.Core.MsoTriState.msoTrue, Microsoft.Office.Core.MsoTriState.msoFalse}
+                Dim line As Ppt.LineFormat = PowerPoint2013Run.PowerPoint.ActivePresentation.Slides(2).Shapes(1).Line
+                line.Weight = 3
+                line.DashStyle = Microsoft.Office.Core.MsoLineDashStyle.msoLineSysDash
+                line.Visible = visible
+                run.Manager.TestCurrentAU()
+                Assert.Equal(If(visible = Microsoft.Office.Core.MsoTriState.msoTrue, "Well done", "Show the outline"), run.LastResult.Message)
+                run.Manager.StartAgain()
+            Next
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub PreTest_AsksToWaitWhilePowerPointIsBusyAndToStartAgainWhenSlidesWereAdded()
         Using run As New PowerPoint2013Run()
             StartSlideShowUnit(run)

@@ -125,6 +125,24 @@ Public Class PowerPointTests
     End Sub
 
     <Fact>
+    Public Sub OutlineUnit_WantsAVisibleThreePointDashedOutline()
+        Using run As New PowerPointRun()
+            run.WritePractice(4)
+            run.SetUnitStrings("AU2x8309", "Var_TagLine", "JALRALOR1", "Html_Response_A", "Show the outline", "Html_Response_SRF", "Make it 3 points", "Html_Response_C", "Make it dashed")
+            run.StartUnits("2x8309")
+            For Each visible As Microsoft.Office.Core.MsoTriState In {Microsoft.Office.Core.MsoTriState.msoTrue, Microsoft.Office.Core.MsoTriState.msoFalse}
+                Dim line As Ppt.LineFormat = PowerPointRun.PowerPoint.ActivePresentation.Slides(2).Shapes(1).Line
+                line.Weight = 3
+                line.DashStyle = Microsoft.Office.Core.MsoLineDashStyle.msoLineSysDash
+                line.Visible = visible
+                run.Manager.TestCurrentAU()
+                Assert.Equal(If(visible = Microsoft.Office.Core.MsoTriState.msoTrue, "Well done", "Show the outline"), run.LastResult.Message)
+                run.Manager.StartAgain()
+            Next
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub PreTest_AsksToWaitWhilePowerPointIsBusyAndToStartAgainWhenSlidesWereAdded_TestCompleteClearsTheExerciseFolderOncePowerPointIsClosed()
         Using run As New PowerPointRun()
             StartSlideShowUnit(run)

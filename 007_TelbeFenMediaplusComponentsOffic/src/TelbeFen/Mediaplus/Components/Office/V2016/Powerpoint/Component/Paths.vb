@@ -76,7 +76,8 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2016.Powerpoint.Component
             Get
                 Tracehelp.DebutTrace("Paths", "AppDataTemplatePath")
                 Using regKey As RegistryKey = Registry.CurrentUser.OpenSubKey(OfficeKey & "Common\General", False)
-                    Dim result As String
+                    Dim result As String = String.Empty
+                    If regKey Is Nothing Then Tracehelp.FinTrace("Paths", "AppDataTemplatePath") : Return result
                     If regKey.GetValue("UserTemplates") Is Nothing Then
                         result = Path.GetFullPath(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "Microsoft", regKey.GetValue("Templates", 0).ToString))
                     Else
@@ -153,7 +154,7 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2016.Powerpoint.Component
                     Using subkey As RegistryKey = regkey.OpenSubKey(name, False)
                         For Each service As String In subkey.GetSubKeyNames()
                             Using identity As RegistryKey = subkey.OpenSubKey(service)
-                                If identity IsNot Nothing AndAlso CStr(identity.GetValue("ServiceUserId", "")).ToLower = serviceUserId AndAlso identity.GetValue("ConnectionUrl") IsNot Nothing Then
+                                If identity IsNot Nothing AndAlso CStr(identity.GetValue("ServiceUserId", "")).ToLower = serviceUserId.ToLower AndAlso identity.GetValue("ConnectionUrl") IsNot Nothing Then
                                     Return identity.GetValue("ConnectionUrl").ToString
                                 End If
                             End Using

@@ -299,6 +299,7 @@ Partial Friend Class AU2x8119
             'Vérifie que les slides existent et sont bien nommées
             rdytReady = My.Component.PreTest.SlidesOk(Resources, Me.presentation, 5)
             If (rdytReady.ReadyState <> ReadyState.EnuReadyState.Ok) Then
+                Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return rdytReady
             End If
 

@@ -336,6 +336,7 @@ Friend Class AU2x8403
             ' ####### (5) Checks the number of slides  ####### 
             returnReady = My.Component.PreTest.SlidesOk(Resources, presentation, 5)
             If returnReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnReady
             End If
 

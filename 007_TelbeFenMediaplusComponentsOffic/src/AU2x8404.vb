@@ -318,6 +318,7 @@ Friend Class AU2x8404
 
             If ReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
+                Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return ReadyState
 
             End If
@@ -326,6 +327,7 @@ Friend Class AU2x8404
 
             If ReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
+                Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return ReadyState
 
             End If

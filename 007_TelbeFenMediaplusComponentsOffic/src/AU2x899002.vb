@@ -59,6 +59,7 @@ Friend Class AU2x899002
             ' Any state other than Ready is handed back unchanged, and the HTML container is not
             ' reset.
             If riReadStateChekingFileReference.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return riReadStateChekingFileReference
             End If
 

@@ -57,6 +57,7 @@ Friend Class AU2x899003
             ' A non-Ok state goes straight back to the caller. In that case the container is
             ' not created and MyBase.PreInit is not called.
             If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                Tracehelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return result
             Else
                 ' The container is created only after the page is found. Init later calls

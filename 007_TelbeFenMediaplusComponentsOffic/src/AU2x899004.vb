@@ -84,6 +84,7 @@ Friend Class AU2x899004
 
             If eRS.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
+                Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return eRS
 
             End If

@@ -71,6 +71,7 @@ Friend Class AU2x899005
             ' without calling MyBase.PreInit.
             Dim rs As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.PreInit.IsHtmlFileExist(Common.CombineUrl(Me.Paths.BaseAnimatedAusUri, New String() {Me.Resources.GetStringValue("Var_MES_Reference"), Resources.GetBaseStringValue("HtmlContainer_FileName_MES")}), Me.Resources)
             If rs.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                EEP_TLS.Tracehelp.FinTrace(MyName, "PreInit")
                 Return rs
             End If
             My.Component.ApplicationManager.InitHtmlContainer(Resources.Title)

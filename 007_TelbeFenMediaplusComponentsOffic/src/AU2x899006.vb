@@ -136,6 +136,7 @@ Friend Class AU2x899006
 			' When the HTML page is missing, its ReadyState is returned at once. The container
 			' is not initialized and MyBase.PreInit is not called.
 			If (objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
+				Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
 				Return objReadyState
 			End If
 

@@ -79,6 +79,7 @@ Friend Class AU2x899007
             ' When the page is missing or not ready, that state is returned as is, and neither
             ' the container nor MyBase.PreInit is run.
             If oResult.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
+                Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return oResult
             End If
             ' Lance le HTMLContaier qui affiche le fichier pointé par l’URI contenues dans le fichier ressourceManager.xml

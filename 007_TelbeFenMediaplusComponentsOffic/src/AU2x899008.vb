@@ -59,6 +59,7 @@ Friend Class AU2x899008
             ' container is not initialised. Init and Test both use that container.
             If reageState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Le fichier n'est pas present
+                Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return reageState
             Else
                 'Le fichier est present ont initialise le conteneur html

@@ -317,6 +317,7 @@ Friend Class AU2x6119
             rs = My.Component.PreTest.SlidesOk(resources, presentation, 5)
             ' The 5 is passed through to SlidesOk unchanged, and a non-Ok result returns at once.
             If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return rs
             End If
             '================================================================

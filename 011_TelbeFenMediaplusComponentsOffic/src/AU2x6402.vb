@@ -258,6 +258,7 @@ Friend Class AU2x6402
 
             oReadyState = My.Component.PreTest.ObjectDeletedOrAdded(Resources, presentation, 4, "JALRALOR2", True, 1, Resources.GetBaseStringValue("Var_ObjectName1"))
             If (oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
+                Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return oReadyState
             End If
 
@@ -265,6 +266,7 @@ Friend Class AU2x6402
             ' Checks the chart series before the final PreTest tasks.
             oReadyState = My.Component.PreTest.SeriesGraph(Resources, presentation, Paths)
             If (oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
+                Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return oReadyState
             End If
 

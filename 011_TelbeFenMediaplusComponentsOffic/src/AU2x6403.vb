@@ -236,6 +236,7 @@ Friend Class AU2x6403 : Inherits AssignedUnitModel
                                                            5)
 
         If PreTestReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
+                Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return PreTestReadyState
             End If
             ' Vérifie la présence de la forme JALRALOR2 sur la 4ème diapositive
@@ -248,6 +249,7 @@ Friend Class AU2x6403 : Inherits AssignedUnitModel
                                                                        Me.Resources.GetBaseStringValue("Var_ObjectName1"))
 
             If PreTestReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
+                Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return PreTestReadyState
             End If
 

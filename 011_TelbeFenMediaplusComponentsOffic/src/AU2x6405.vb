@@ -319,6 +319,7 @@ Friend Class AU2x6405
             'Tache non exhaustive : S'assure que la serie du graphique n'a pas été modifiée
             state = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.PreTest.SeriesGraph(Resources, presentation, Paths)
             If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 

@@ -224,6 +224,7 @@ Friend Class AU2x6406
 
             oRes = My.Component.PreTest.SlidesOk(Me.Resources, Me.presentation, 5)
             If oRes.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return oRes
             End If
 
@@ -236,6 +237,7 @@ Friend Class AU2x6406
 
             oRes = My.Component.PreTest.SeriesGraph(Me.Resources, Me.presentation, Me.Paths)
             If oRes.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return oRes
             End If
 

@@ -301,6 +301,7 @@ Friend Class AU2x6409
             R = My.Component.PreTest.isTableOk(Resources, presentation, 2, 2, 3, 4)
 
             If R.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return R
             End If
 

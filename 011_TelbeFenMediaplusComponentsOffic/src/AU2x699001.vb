@@ -153,6 +153,7 @@ Friend Class AU2x699001
             ' A page that is not ready is returned as is. This skips the FinTrace below, the
             ' container setup and MyBase.PreInit.
             If value.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return value
             End If
 

@@ -58,6 +58,7 @@ Friend Class AU2x699004
             ' If the page is missing, its ready state is returned before the container is created,
             ' so neither InitHtmlContainer nor the base PreInit runs.
             If eReadyState.ReadyState <> PluginBase.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return eReadyState
             End If
 

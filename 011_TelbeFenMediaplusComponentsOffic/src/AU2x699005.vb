@@ -72,6 +72,7 @@ Friend Class AU2x699005
             ' When the Html page check is not Ready, its state is returned as it is. The Html
             ' container is not initialised and MyBase.PreInit is not called.
             If CurrentRS.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return CurrentRS
             Else
                 'Initialisation du contener html

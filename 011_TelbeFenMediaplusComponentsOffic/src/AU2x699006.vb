@@ -70,6 +70,7 @@ Friend Class AU2x699006
                ' A failed existence check is returned as is, so the container is not set up and
                ' MyBase.PreInit is not reached.
                If oState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                   Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
                    Return oState
                End If
                My.Component.ApplicationManager.InitHtmlContainer(Resources.Title)

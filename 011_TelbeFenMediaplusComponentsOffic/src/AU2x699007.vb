@@ -78,6 +78,7 @@ Friend Class AU2x699007
             ' When the page check is not Ready, its state is returned as it is. The container
             ' is then not initialised and the base PreInit is not called.
             If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return State
             End If
             My.Component.ApplicationManager.InitHtmlContainer(Me.Resources.Title)

@@ -78,6 +78,7 @@ Friend Class AU2x699008
       Dim xResult = My.Component.PreInit.IsHtmlFileExist(xPathString, Resources)
       'do not continue if the file source doesn't exist 
       If Not xResult.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
+        Tracehelp.FinTrace(Me.GetType().ToString, "PreInit")
         Return xResult
       Else
         My.Component.ApplicationManager.InitHtmlContainer(Resources.Title)

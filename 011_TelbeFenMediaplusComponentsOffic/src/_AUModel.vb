@@ -45,6 +45,7 @@ Friend Class _AUModel
             ' recorded while a dialog box is still open.
             oReadyState = My.Component.PreInit.IsDialogBoxClosed(Resources)
             If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return oReadyState
             End If
             My.Component.PreInit.CommonTasks(Resources.ApplicationProcessName, Resources, Paths, Nothing)

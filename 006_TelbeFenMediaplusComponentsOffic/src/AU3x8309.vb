@@ -158,6 +158,7 @@ Friend Class AU3x8309 : Inherits AssignedUnitModel
             ' stay Nothing and the dictionary list is left alone.
             Dim regKey As RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(CUSTOM_DICTIONARY, True)
             If regKey IsNot Nothing Then
+                Try
                 registryOldDictionnaries = New List(Of AU3x8309.RegistryValue)
                 registryNewDictionnaries = New List(Of AU3x8309.RegistryValue)
 
@@ -168,7 +169,9 @@ Friend Class AU3x8309 : Inherits AssignedUnitModel
                 ClearDicRegistryValues(regKey)
                 SetNewDicRegistryValues(regKey)
 
-                regKey.Close()
+                Finally
+                    regKey.Close()
+                End Try
             End If
 
             ' Opened only after the registry holds the new dictionary list.
@@ -455,7 +458,9 @@ Friend Class AU3x8309 : Inherits AssignedUnitModel
             TraceHelp.FinTrace(Me.GetType.ToString, "ResetRegistry")
             Throw myEx
         Finally
-
+            If regKey IsNot Nothing Then
+                regKey.Close()
+            End If
         End Try
     End Sub
 

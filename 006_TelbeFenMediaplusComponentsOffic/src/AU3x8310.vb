@@ -123,6 +123,7 @@ Partial Friend Class AU3x8310
             Dim regKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(AU3x8310.CUSTOM_DICTIONARY, True)
 
             If Not regKey Is Nothing Then
+                Try
 
                 Me.registryOldDictionnaries = New List(Of RegistryValue)
                 Me.registryNewDictionnaries = New List(Of RegistryValue)
@@ -134,7 +135,9 @@ Partial Friend Class AU3x8310
                 Me.GetDicRegistryValues(regKey)
                 Me.ClearDicRegistryValues(regKey)
                 Me.SetNewDicRegistryValues(regKey)
-                regKey.Close()
+                Finally
+                    regKey.Close()
+                End Try
             End If
 
         Catch ex As WindowsApplicationException
@@ -346,9 +349,9 @@ Partial Friend Class AU3x8310
             End If
             ' The file is read and rewritten as UTF-16 (Encoding.Unicode), so both steps must
             ' keep the same encoding.
-            Dim myReader As New IO.StreamReader(FileDico, System.Text.Encoding.Unicode)
-            dicContent = myReader.ReadToEnd()
-            myReader.Close()
+            Using myReader As New IO.StreamReader(FileDico, System.Text.Encoding.Unicode)
+                dicContent = myReader.ReadToEnd()
+            End Using
 
             'Suppression des mots
             For idx As Integer = 0 To WordsToDelete.Length - 1
@@ -356,9 +359,9 @@ Partial Friend Class AU3x8310
                 ' just whole lines. Line breaks around a removed word stay in place.
                 dicContent = dicContent.Replace(WordsToDelete(idx), String.Empty)
             Next
-            Dim myWriter As New IO.StreamWriter(FileDico, False, System.Text.Encoding.Unicode)
-            myWriter.Write(dicContent)
-            myWriter.Close()
+            Using myWriter As New IO.StreamWriter(FileDico, False, System.Text.Encoding.Unicode)
+                myWriter.Write(dicContent)
+            End Using
 
             TraceHelp.FinTrace(Me.GetType().ToString(), "DeleteDicoWords")
 
@@ -444,8 +447,28 @@ Partial Friend Class AU3x8310
 
         TraceHelp.FinTrace(Me.GetType().ToString(), "CompareRegistre")
 
+        Dim number1 As Integer = LeadingNumber(Registre1.Name)
+        Dim number2 As Integer = LeadingNumber(Registre2.Name)
+        If number1 >= 0 AndAlso number2 >= 0 AndAlso number1 <> number2 Then
+            Return number1.CompareTo(number2)
+        End If
         Return (Registre1.Name.CompareTo(Registre2.Name))
 
+    End Function
+
+    ''' <summary>
+    ''' Returns the number formed by the leading digits of a name, or -1 if there is none.
+    ''' </summary>
+    Private Function LeadingNumber(ByVal name As String) As Integer
+        Dim digits As Integer = 0
+        While digits < name.Length AndAlso Char.IsDigit(name(digits))
+            digits += 1
+        End While
+        Dim number As Integer
+        If digits = 0 OrElse Not Integer.TryParse(name.Substring(0, digits), number) Then
+            Return -1
+        End If
+        Return number
     End Function
 
     Private Sub SetNewDicRegistryValues(ByVal regKey As Microsoft.Win32.RegistryKey)
@@ -460,7 +483,7 @@ Partial Friend Class AU3x8310
 
         Try
 
-            ' Sorting by name, using String.CompareTo, makes the dictionary entry come up
+            ' Sorting by leading number, then by name, makes the dictionary entry come up
             ' before the entries that follow it. Only the new list is sorted and renamed; the
             ' old list keeps the names as they were read.
             Me.registryNewDictionnaries.Sort(AddressOf Me.CompareRegistre)
@@ -470,12 +493,11 @@ Partial Friend Class AU3x8310
                     Case Microsoft.Win32.RegistryValueKind.String
                         If myValue.Value.ToString.ToLower = Resources.GetStringValue("Var_CustomDictionary").ToLower Then
                             dicFound = True
-                            ' Only the first character of the name is read, so the dictionary
-                            ' number is taken as a single digit from 0 to 9. For example, a
-                            ' matching value named "2" gives dicIndex = 2. The value naming
-                            ' the dictionary is then skipped, so it is not written back.
-                            If Integer.TryParse(myValue.Name.Substring(0, 1), 0) Then
-                                dicIndex = CInt(myValue.Name.Substring(0, 1))
+                            ' The leading number of the name is the dictionary number. For
+                            ' example, a matching value named "2" gives dicIndex = 2. The value
+                            ' naming the dictionary is then skipped, so it is not written back.
+                            If LeadingNumber(myValue.Name) >= 0 Then
+                                dicIndex = LeadingNumber(myValue.Name)
                                 Continue For
                             Else
                                 Continue For
@@ -513,10 +535,10 @@ Partial Friend Class AU3x8310
                         End If
                     Case Microsoft.Win32.RegistryValueKind.Binary
 
-                        ' Binary values whose first character equals dicIndex belong to the
+                        ' Binary values whose leading number equals dicIndex belong to the
                         ' removed dictionary and are not written back. The other binary values
                         ' are renumbered only after the dictionary has been found.
-                        If Integer.TryParse(myValue.Name.Substring(0, 1), 0) AndAlso CInt(myValue.Name.Substring(0, 1)) = dicIndex Then
+                        If LeadingNumber(myValue.Name) = dicIndex Then
                             Continue For
                         Else
                             If dicFound Then
@@ -584,6 +606,7 @@ Partial Friend Class AU3x8310
             TraceHelp.FinTrace(Me.GetType().ToString(), "HasWordsAdded")
             Return False
         Finally
+            If sr IsNot Nothing Then sr.Dispose()
             sr = Nothing
         End Try
     End Function

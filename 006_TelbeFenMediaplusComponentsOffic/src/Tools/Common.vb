@@ -126,7 +126,7 @@ Public Class Common
     ''' <summary>
     ''' With sort True, the lists must already be in the same order, because items are compared
     ''' position by position. With sort False, each item of list1 only has to appear somewhere in
-    ''' list2. A match is not used up, so ["a","a"] and ["a","b"] compare as equal. Items are
+    ''' list2 not matched yet. A match is used up, so ["a","a"] and ["a","b"] differ. Items are
     ''' compared by their ToString value.
     ''' </summary>
     Public Function ListEquals(ByVal list1 As List(Of String), ByVal list2 As List(Of String), ByVal sort As Boolean) As Boolean
@@ -153,9 +153,11 @@ Public Class Common
                     End If
                 Next i
             Else
+                Dim used(list2.Count - 1) As Boolean
                 For i As Integer = 0 To list1.Count - 1
                     For j As Integer = 0 To list2.Count - 1
-                        If list1.Item(i).ToString = list2.Item(j).ToString Then
+                        If Not used(j) AndAlso list1.Item(i).ToString = list2.Item(j).ToString Then
+                            used(j) = True
                             result = result + 1
                             Exit For
                         End If

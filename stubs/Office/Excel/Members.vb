@@ -16,14 +16,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
 
     Partial Public Class Chart
         Private ReadOnly pioState As New StandInState()
-        Public Property ChartGroups(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("ChartGroups", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("ChartGroups", value, a1, a2)
-            End Set
-        End Property
         Public Property HasAxis(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
             Get
                 Return pioState.GetValue("HasAxis", Nothing, a1, a2)
@@ -50,46 +42,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
         End Property
         ''' <summary>The shapes drawn on the chart (text boxes).</summary>
         Public ReadOnly Property Shapes As New Shapes()
-    End Class
-
-    Partial Public Class ChartGroup
-        Private ReadOnly pioState As New StandInState()
-        Public Property GapWidth(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("GapWidth", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("GapWidth", value, a1, a2)
-            End Set
-        End Property
-        Public Property Overlap(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("Overlap", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("Overlap", value, a1, a2)
-            End Set
-        End Property
-    End Class
-
-    Partial Public Class ChartGroups
-        Private ReadOnly pioState As New StandInState()
-        Public Property Count(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("Count", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("Count", value, a1, a2)
-            End Set
-        End Property
-        Public Property Item(Optional a1 As Object = Nothing, Optional a2 As Object = Nothing) As Object
-            Get
-                Return pioState.GetValue("Item", Nothing, a1, a2)
-            End Get
-            Set(ByVal value As Object)
-                pioState.SetValue("Item", value, a1, a2)
-            End Set
-        End Property
     End Class
 
     Partial Public Class ChartObject

@@ -263,10 +263,19 @@ Namespace Global.Microsoft.Office.Interop.Excel
         End Sub
     End Class
 
+    ''' <summary>A chart's groups of series drawn alike (one type, one axis).</summary>
     Public Class ChartGroups
+        Inherits Collection(Of ChartGroup)
+
+        Friend Sub New(ByVal groups As IEnumerable(Of ChartGroup))
+            Items.AddRange(groups)
+        End Sub
     End Class
 
+    ''' <summary>A group of a chart's series: how far its bars overlap and the gap between their clusters (in % of a bar's width; 0 and 150 until set, the defaults of Excel's chart files).</summary>
     Public Class ChartGroup
+        Public Property Overlap As Integer
+        Public Property GapWidth As Integer = 150
     End Class
 
     Public Class TickLabels
@@ -666,6 +675,15 @@ Namespace Global.Microsoft.Office.Interop.Excel
         Public Function SeriesCollection(Optional ByVal Index As Object = Nothing) As Object
             If Index Is Nothing OrElse TypeOf Index Is System.Reflection.Missing Then Return pioSeries
             Return pioSeries(Index)
+        End Function
+
+        Private ReadOnly pioGroup As New ChartGroup()
+
+        ''' <summary>The chart's groups of series, or one of them: its series all take the chart's type on the primary axis, so it has one group once it has a series.</summary>
+        Public Function ChartGroups(Optional ByVal Index As Object = Nothing) As Object
+            Dim groups As New ChartGroups(If(pioSeries.Count > 0, {pioGroup}, New ChartGroup() {}))
+            If Index Is Nothing OrElse TypeOf Index Is System.Reflection.Missing Then Return groups
+            Return groups(Index)
         End Function
 
         ''' <summary>Gives the chart the type, style, title, legend and series of a chart template (a chart as the workbook's file keeps it).</summary>

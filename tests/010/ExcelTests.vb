@@ -77,15 +77,15 @@ Public Class ExcelTests
         End Using
     End Sub
 
-    ''' <summary>AU4x8404's workbook: four rows of quarterly figures (G4:K7) and their clustered column chart.</summary>
-    Private Shared Sub WriteChartPracticeFile(run As ExcelRun)
+    ''' <summary>AU4x8404's workbook: four rows of quarterly figures (G4:K7; AU4x8412's, five: G4:K8) and their clustered column chart.</summary>
+    Private Shared Sub WriteChartPracticeFile(run As ExcelRun, Optional lastRow As Integer = 7)
         Dim excel As New Xl.ApplicationClass16()
         Try
             Dim book As Xl.Workbook = excel.Workbooks.Add()
             Dim sheet As Xl.Worksheet = CType(book.Sheets(1), Xl.Worksheet)
             sheet.Name = "Sales"
             Dim chart As Xl.Chart = CType(sheet.ChartObjects(), Xl.ChartObjects).Add(0, 0, 480, 288).Chart
-            For r As Integer = 4 To 7
+            For r As Integer = 4 To lastRow
                 sheet.Cells(r, 7).Value = "Line " & r
                 For c As Integer = 8 To 11
                     sheet.Cells(3, c).Value = "Q" & (c - 7)
@@ -114,6 +114,36 @@ Public Class ExcelTests
             run.Manager.StartAgain()
             secondSeries().ApplyDataLabels()
             run.Manager.TestCurrentAU()
+            Assert.Equal(100, run.LastResult.Score)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ChartTemplateUnit_GradesTheSavedTemplateAgainWhenExcelWasBusyAtTestComplete()
+        Using run As New ExcelRun()
+            WriteChartPracticeFile(run, 8)
+            run.SetUnitStrings("AU4x8412", "File_SourceName_1", "Chart.xlsx", "File_DestinationName_1", "Chart.xlsx",
+                               "Html_Response_SRF", "Save the chart as the template JALRALOR", "Html_Response_B", "Save this chart")
+            run.StartUnits("4x8412")
+            Dim excel As Xl._Application = ExcelRun.Excel
+            ' The learner saves the chart as a template: the chart as the workbook's file keeps it.
+            Dim template As String = Path.Combine(excel.TemplatesPath, "Charts", "JALRALOR.crtx")
+            Directory.CreateDirectory(Path.GetDirectoryName(template))
+            XElement.Load(Path.Combine(run.SourceFolder, "Chart.xlsx")).Descendants("Chart").First().Save(template)
+            ' Excel turns busy once the work is graded: TestComplete waits and the workbook stays open.
+            Dim graded As Integer = 0
+            AddHandler run.Manager.Tested, Sub(r As TelbeFen.Mediaplus.Client.Plugin.Interfaces.AssignedUnit.Result)
+                                               graded += 1
+                                               If graded = 1 Then excel.Ready = False
+                                           End Sub
+            run.Manager.TestCurrentAU()
+            Assert.Equal(100, run.LastResult.Score)
+            Assert.Contains("Message [Warning] Excel is busy", run.Output.ToString())
+
+            excel.Ready = True
+            run.LastResult = Nothing
+            run.Manager.TestCurrentAU()
+            Assert.NotNull(run.LastResult)
             Assert.Equal(100, run.LastResult.Score)
         End Using
     End Sub

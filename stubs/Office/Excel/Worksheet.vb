@@ -55,12 +55,7 @@ Namespace Global.Microsoft.Office.Interop.Excel
         Public ReadOnly Property Comments As New Comments(Me)
         Public ReadOnly Property Tab As New Tab()
         Public ReadOnly Property PageSetup As New PageSetup()
-        Friend OutlineSummaryRow As XlSummaryRow = XlSummaryRow.xlSummaryBelow
-        Public ReadOnly Property Outline As Outline
-            Get
-                Return New Outline(Me)
-            End Get
-        End Property
+        Public ReadOnly Property Outline As New Outline(Me)
         Public ReadOnly Property ListObjects As New ListObjects()
         Private ReadOnly pioChartObjects As New ChartObjects()
         Private ReadOnly pioPivotTables As New PivotTables()
@@ -251,14 +246,7 @@ Namespace Global.Microsoft.Office.Interop.Excel
             pioSheet = sheet
         End Sub
 
-        Public Property SummaryRow As XlSummaryRow
-            Get
-                Return pioSheet.OutlineSummaryRow
-            End Get
-            Set(ByVal v As XlSummaryRow)
-                pioSheet.OutlineSummaryRow = v
-            End Set
-        End Property
+        Public Property SummaryRow As XlSummaryRow = XlSummaryRow.xlSummaryBelow
 
         ''' <summary>Hides the rows grouped deeper than RowLevels and shows the others.</summary>
         Public Function ShowLevels(Optional ByVal RowLevels As Object = Nothing, Optional ByVal ColumnLevels As Object = Nothing) As Object

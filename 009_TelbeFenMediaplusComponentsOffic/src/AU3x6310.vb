@@ -679,7 +679,7 @@ Friend Class AU3x6310
                     ' removed dictionary and are dropped. The others are renumbered like the
                     ' string entries, but only once the tool's entry has been seen.
                     Case Microsoft.Win32.RegistryValueKind.Binary
-                        If (LeadingNumber(item.Name) >= 0 AndAlso LeadingNumber(item.Name) = nameDictionnaryCustomizedIndex) Then
+                        If LeadingNumber(item.Name) = nameDictionnaryCustomizedIndex Then
                             Continue For
                         Else
                             If findCustomizedEntry = True Then

@@ -78,24 +78,15 @@ Public Class RuleTests
 
     <Fact>
     Public Sub PreInit_RenumbersTheDictionariesAfterTheRemovedOneBeyondNine()
-        Const dictionaries As String = "Software\Microsoft\Shared Tools\Proofing Tools\1.0\Custom Dictionaries"
         Using run As New WordRun()
-            ' The user's eleven dictionaries, the exercise's own, left by an earlier run, second.
-            Using key As RegistryKey = Registry.CurrentUser.CreateSubKey(dictionaries)
-                For i As Integer = 1 To 11
-                    key.SetValue(i.ToString(), If(i = 2, "JALRALOR.DIC", "USER" & i & ".DIC"))
-                Next
-            End Using
+            CustomDictionaries.WriteElevenWithTheExercisesSecond()
             Try
                 run.SetAUStrings("AU3x8310", "Var_CustomDictionary", "JALRALOR.DIC")
                 run.Start(WordRun.Component, {"3x8310"}, "UseWait", "False")
                 Assert.Contains("AU 3x8310 PreInit: Ok", run.Output.ToString())
-                ' Its entry is gone, and the ten others are numbered 1 to 10 in their order.
-                Dim key As RegistryKey = Registry.CurrentUser.OpenSubKey(dictionaries)
-                Assert.Equal(Enumerable.Range(1, 10).Select(Function(i) i.ToString()), key.GetValueNames().OrderBy(Function(name) CInt(name)))
-                Assert.Equal({"USER1.DIC", "USER3.DIC", "USER10.DIC", "USER11.DIC"}, {"1", "2", "9", "10"}.Select(Function(name) key.GetValue(name)))
+                CustomDictionaries.AssertTheOthersRenumbered()
             Finally
-                Registry.CurrentUser.DeleteSubKeyTree(dictionaries, False)
+                Registry.CurrentUser.DeleteSubKeyTree(CustomDictionaries.KeyName, False)
             End Try
         End Using
     End Sub

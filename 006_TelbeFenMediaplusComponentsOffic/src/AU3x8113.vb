@@ -216,62 +216,62 @@ Friend Class AU3x8113
     ''' checks do not run, so their order decides which message the learner sees.
     ''' </summary>
     Public Overrides Function PreTest() As AssignedUnit.ReadyState
-        Dim iravm As AssignedUnit.ReadyState
+        Dim state As AssignedUnit.ReadyState
 
         CPWT.TraceHelp.DebutTrace(Me.GetType.ToString(), "PreTest")
 
         Try
-            iravm = CPW.AssignedUnits.My.Component.PreTest.CommonTasks(Me.Resources, False)
-            If iravm.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
+            state = CPW.AssignedUnits.My.Component.PreTest.CommonTasks(Me.Resources, False)
+            If state.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
-                Return iravm
+                Return state
             End If
 
             CPW.AssignedUnits.My.Component.ApplicationManager.Activate()
 
-            iravm = CPW.AssignedUnits.My.Component.PreTest.GetDocument(Me.Resources, document, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If iravm.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
+            state = CPW.AssignedUnits.My.Component.PreTest.GetDocument(Me.Resources, document, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
+            If state.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
-                Return iravm
+                Return state
 
             End If
 
-            iravm = CPW.AssignedUnits.My.Component.PreTest.IsDocumentActive(Resources, document)
-            If iravm.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
+            state = CPW.AssignedUnits.My.Component.PreTest.IsDocumentActive(Resources, document)
+            If state.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
-                Return iravm
+                Return state
 
             End If
 
-            iravm = CPW.AssignedUnits.My.Component.PreTest.ViewIncorrect(Me.Resources)
-            If iravm.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
+            state = CPW.AssignedUnits.My.Component.PreTest.ViewIncorrect(Me.Resources)
+            If state.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
-                Return iravm
+                Return state
 
             End If
 
             ' Both bookmarks "e01" and "s01" are passed in one call.
-            iravm = CPW.AssignedUnits.My.Component.PreTest.BookmarkExists(Resources, document, {"e01", "s01"})
-            If iravm.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
+            state = CPW.AssignedUnits.My.Component.PreTest.BookmarkExists(Resources, document, {"e01", "s01"})
+            If state.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
-                Return iravm
+                Return state
 
             End If
 
             ' Compared against the count stored in documentManager during InitComplete.
-            iravm = CPW.AssignedUnits.My.Component.PreTest.IsNumberparagraphOK(Resources, document, Me.documentManager)
-            If iravm.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
+            state = CPW.AssignedUnits.My.Component.PreTest.IsNumberparagraphOK(Resources, document, Me.documentManager)
+            If state.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
-                Return iravm
+                Return state
 
             End If
 
             ' Compared against the theme snapshot from InitComplete, not against a fixed
             ' value.
-            iravm = CPW.AssignedUnits.My.Component.PreTest.isCorrectTheme(Resources, initThemeProperties, document.DocumentTheme)
-            If iravm.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
+            state = CPW.AssignedUnits.My.Component.PreTest.isCorrectTheme(Resources, initThemeProperties, document.DocumentTheme)
+            If state.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
-                Return iravm
+                Return state
 
             End If
 
@@ -304,7 +304,7 @@ Friend Class AU3x8113
 
     Public Overrides Function TestComplete() As AssignedUnit.ReadyState
         ' Déclarations
-        Dim iravm As AssignedUnit.ReadyState
+        Dim state As AssignedUnit.ReadyState
 
         CPWT.TraceHelp.DebutTrace(Me.GetType.ToString(), "TestComplete")
 
@@ -313,17 +313,17 @@ Friend Class AU3x8113
             ' When the result is NotOK, open files are closed first. A failed close takes
             ' precedence over the NotOK result. Any other non-OK state returns without closing
             ' anything.
-            iravm = CPW.AssignedUnits.My.Component.TestComplete.CommonTasks(Me.Resources, False)
-            If iravm.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
-                If iravm.ReadyState = AssignedUnit.ReadyState.enuReadyState.None Then
-                    Dim iravmClose As AssignedUnit.ReadyState = CPW.AssignedUnits.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Resources), Me.Paths(Me.Resources, False), Resources)
-                    If iravmClose.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
+            state = CPW.AssignedUnits.My.Component.TestComplete.CommonTasks(Me.Resources, False)
+            If state.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
+                If state.ReadyState = AssignedUnit.ReadyState.enuReadyState.None Then
+                    Dim closeState As AssignedUnit.ReadyState = CPW.AssignedUnits.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Resources), Me.Paths(Me.Resources, False), Resources)
+                    If closeState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                         CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
-                        Return iravmClose
+                        Return closeState
                     End If
                 End If
                 CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
-                Return iravm
+                Return state
             End If
 
             ' Runs while the working file is still open, before it is closed on the next line.
@@ -331,10 +331,10 @@ Friend Class AU3x8113
 
             CPW.AssignedUnits.My.Component.TestComplete.CloseWorkingFile(Me.Resources, 1)
 
-            iravm = CPW.AssignedUnits.My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If iravm.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
+            state = CPW.AssignedUnits.My.Component.TestComplete.CloseOtherFiles(Me.Resources)
+            If state.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
-                Return iravm
+                Return state
             End If
 
             ' Restores the settings saved in PreInit only after the working file and other
@@ -343,16 +343,16 @@ Friend Class AU3x8113
 
             ' Runs on the success path as well, so the working and step folders are left with
             ' no open files.
-            iravm = CPW.AssignedUnits.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Resources), Me.Paths(Me.Resources, False), Resources)
-            If iravm.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
+            state = CPW.AssignedUnits.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Resources), Me.Paths(Me.Resources, False), Resources)
+            If state.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
-                Return iravm
+                Return state
             End If
 
-            iravm = CPW.AssignedUnits.My.Component.TestComplete.FinalTasks(Me.Resources)
-            If iravm.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
+            state = CPW.AssignedUnits.My.Component.TestComplete.FinalTasks(Me.Resources)
+            If state.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
-                Return iravm
+                Return state
             End If
 
         Catch ex As EB.WindowsApplicationException

@@ -89,8 +89,8 @@ Friend Class AU3x8213
             ' Taches préliminaires effectuées dans les PreInit de toutes les UT de travail
             Dim appName = Resources.ApplicationProcessName
             Dim resourcesManager = Resources
-            Dim theEndofBookMarkName As My.Component.PreInit.AU101 = Nothing
-            My.Component.PreInit.CommonTasks(appName, resourcesManager, theEndofBookMarkName)
+            Dim au101 As My.Component.PreInit.AU101 = Nothing
+            My.Component.PreInit.CommonTasks(appName, resourcesManager, au101)
 
             ' Sauvegarde des paramètres de l'utilisateur
             userParameters = My.Component.PreInit.SaveUserParameters(Resources)

@@ -92,9 +92,9 @@ Class AU3x8303
 
             Dim sAppName As String = Resources.ApplicationProcessName
 
-            Dim oAU201 As My.Component.PreInit.AU101
-            oAU201 = Nothing
-            My.Component.PreInit.CommonTasks(sAppName, Resources, oAU201)
+            Dim oAU101 As My.Component.PreInit.AU101
+            oAU101 = Nothing
+            My.Component.PreInit.CommonTasks(sAppName, Resources, oAU101)
 
             ' Saved last, so an exception in an earlier step leaves userParameters unchanged.
             ' TestComplete restores these settings.

@@ -125,7 +125,7 @@ Friend Class AU3x8307
         Tools.TraceHelp.DebutTrace(Me.GetType.ToString, "Init")
 
         ' Declared outside the Try so the Finally block can clear it on every exit.
-        Dim moSDSSito As Client.Plugin.Base.Component.FileInfos
+        Dim moFileInfos As Client.Plugin.Base.Component.FileInfos
 
 
         Try
@@ -135,8 +135,8 @@ Friend Class AU3x8307
             mesFichiers.DestinationFolder = Paths.WorkingFolder(Resources)
             ' The name read from File_DestinationName_1 is also used to open the copy here and
             ' to locate it in PreTest, so all three uses name the same file.
-            moSDSSito = New Client.Plugin.Base.Component.FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
-            mesFichiers.FileInfosList.Add(moSDSSito)
+            moFileInfos = New Client.Plugin.Base.Component.FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
+            mesFichiers.FileInfosList.Add(moFileInfos)
 
             Client.Plugin.Base.Component.FileSystem.FileCopy(mesFichiers)
 
@@ -165,7 +165,7 @@ Friend Class AU3x8307
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Init")
             Throw AppEx
         Finally
-            moSDSSito = Nothing
+            moFileInfos = Nothing
         End Try
 
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Init")

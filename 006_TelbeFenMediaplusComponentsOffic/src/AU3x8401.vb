@@ -126,10 +126,10 @@ Partial Friend Class AU3x8401
             TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
             Throw
         Catch ex As Exception
-            Dim jalralor2 As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
-            jalralor2.ErrorNumber = CInt(enuExceptionNumber.AU3x8401_PreInit_Error)
+            Dim jalralorEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
+            jalralorEx.ErrorNumber = CInt(enuExceptionNumber.AU3x8401_PreInit_Error)
             TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
-            Throw jalralor2
+            Throw jalralorEx
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
         Return MyBase.PreInit()
@@ -173,10 +173,10 @@ Partial Friend Class AU3x8401
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
             Throw
         Catch ex As Exception
-            Dim jalralor2 As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            jalralor2.ErrorNumber = CInt(enuExceptionNumber.AU3x8401_Init_Error)
+            Dim jalralorEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            jalralorEx.ErrorNumber = CInt(enuExceptionNumber.AU3x8401_Init_Error)
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
-            Throw jalralor2
+            Throw jalralorEx
         Finally
             myFileInfos = Nothing
         End Try
@@ -214,10 +214,10 @@ Partial Friend Class AU3x8401
         Catch ex As Exception
             ' The message text is the same as Init's. Only the error number tells the two phases
             ' apart.
-            Dim jalralor2 As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            jalralor2.ErrorNumber = CInt(enuExceptionNumber.AU3x8401_InitComplete_Error)
+            Dim jalralorEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            jalralorEx.ErrorNumber = CInt(enuExceptionNumber.AU3x8401_InitComplete_Error)
             TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
-            Throw jalralor2
+            Throw jalralorEx
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
         Return MyBase.InitComplete()
@@ -286,10 +286,10 @@ Partial Friend Class AU3x8401
             TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw
         Catch ex As Exception
-            Dim jalralor2 As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
-            jalralor2.ErrorNumber = CInt(enuExceptionNumber.AU3x8401_PreTest_Error)
+            Dim jalralorEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
+            jalralorEx.ErrorNumber = CInt(enuExceptionNumber.AU3x8401_PreTest_Error)
             TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
-            Throw jalralor2
+            Throw jalralorEx
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
@@ -354,11 +354,11 @@ Partial Friend Class AU3x8401
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw
         Catch ex As Exception
-            Dim jalralor2 As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
-            jalralor2.ErrorNumber = CInt(enuExceptionNumber.AU3x8401_TestComplete_Error)
+            Dim jalralorEx As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
+            jalralorEx.ErrorNumber = CInt(enuExceptionNumber.AU3x8401_TestComplete_Error)
             ' MyBase.TestComplete is reached only when every step returned ReadyToProcess.
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-            Throw jalralor2
+            Throw jalralorEx
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

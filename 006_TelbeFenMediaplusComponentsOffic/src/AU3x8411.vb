@@ -79,8 +79,8 @@ Friend Class AU3x8411
     ''' </summary>
     Public Overrides ReadOnly Property Guid() As System.Guid
         Get
-            Dim shpThisTypeGuid As System.Guid
-            Return shpThisTypeGuid
+            Dim emptyGuid As System.Guid
+            Return emptyGuid
         End Get
     End Property
 #End Region

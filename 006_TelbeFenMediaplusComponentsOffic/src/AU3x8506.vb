@@ -118,11 +118,11 @@ Class AU3x8506
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
             Throw
         Catch ex As Exception
-            Dim apk As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
-            apk.ErrorNumber = CInt(enuExceptionNumber.AU3x8506_PreInit_Error)
-            Trace.TraceError("Error : " & apk.ToString)
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
+            wae.ErrorNumber = CInt(enuExceptionNumber.AU3x8506_PreInit_Error)
+            Trace.TraceError("Error : " & wae.ToString)
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
-            Throw apk
+            Throw wae
         End Try
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
         Return MyBase.PreInit()
@@ -177,11 +177,11 @@ Class AU3x8506
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Init")
             Throw
         Catch ex As Exception
-            Dim apk As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            apk.ErrorNumber = CInt(enuExceptionNumber.AU3x8506_Init_Error)
-            Trace.TraceError("Error : " & apk.ToString)
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            wae.ErrorNumber = CInt(enuExceptionNumber.AU3x8506_Init_Error)
+            Trace.TraceError("Error : " & wae.ToString)
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Init")
-            Throw apk
+            Throw wae
         Finally
             fi = Nothing
         End Try
@@ -202,11 +202,11 @@ Class AU3x8506
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
             Throw
         Catch ex As Exception
-            Dim apk As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            apk.ErrorNumber = CInt(enuExceptionNumber.AU3x8506_InitComplete_Error)
-            Trace.TraceError("Error : " & apk.ToString)
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            wae.ErrorNumber = CInt(enuExceptionNumber.AU3x8506_InitComplete_Error)
+            Trace.TraceError("Error : " & wae.ToString)
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
-            Throw apk
+            Throw wae
         End Try
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
 
@@ -302,11 +302,11 @@ Class AU3x8506
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw
         Catch ex As Exception
-            Dim apk As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
-            apk.ErrorNumber = CInt(enuExceptionNumber.AU3x8506_PreTest_Error)
-            Trace.TraceError("Error : " & apk.ToString)
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
+            wae.ErrorNumber = CInt(enuExceptionNumber.AU3x8506_PreTest_Error)
+            Trace.TraceError("Error : " & wae.ToString)
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
-            Throw apk
+            Throw wae
         End Try
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return MyBase.PreTest
@@ -355,11 +355,11 @@ Class AU3x8506
         Catch ex As Exception
             ' Any other exception is wrapped so that the caller always receives a
             ' WindowsApplicationException whose ErrorNumber names the failing phase.
-            Dim apk As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
-            apk.ErrorNumber = CInt(enuExceptionNumber.AU3x8506_Test_Error)
-            Trace.TraceError("Error : " & apk.ToString)
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
+            wae.ErrorNumber = CInt(enuExceptionNumber.AU3x8506_Test_Error)
+            Trace.TraceError("Error : " & wae.ToString)
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test")
-            Throw apk
+            Throw wae
         Finally
             ' The document and row references are cleared whatever the outcome. Anything that
             ' needs them after Test must fetch the document again, as PreTest does.
@@ -453,11 +453,11 @@ Class AU3x8506
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw
         Catch ex As Exception
-            Dim apk As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
-            apk.ErrorNumber = CInt(enuExceptionNumber.AU3x8506_TestComplete_Error)
-            Trace.TraceError("Error : " & apk.ToString)
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
+            wae.ErrorNumber = CInt(enuExceptionNumber.AU3x8506_TestComplete_Error)
+            Trace.TraceError("Error : " & wae.ToString)
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-            Throw apk
+            Throw wae
         End Try
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete
@@ -491,12 +491,12 @@ Class AU3x8506
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "BottomBorder")
             Throw
         Catch ex As Exception
-            Dim apk As New WindowsApplicationException("Une erreur est survenue durant la vérification de la fonction BottomBorder du point : " & _
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la vérification de la fonction BottomBorder du point : " & _
                 Me.GetType.ToString, ex)
-            apk.ErrorNumber = CInt(enuExceptionNumber.AU3x8506_BottomBorder_Error)
-            Trace.TraceError("Error : " & apk.ToString)
+            wae.ErrorNumber = CInt(enuExceptionNumber.AU3x8506_BottomBorder_Error)
+            Trace.TraceError("Error : " & wae.ToString)
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "BottomBorder")
-            Throw apk
+            Throw wae
         End Try
     End Function
 
@@ -552,11 +552,11 @@ Class AU3x8506
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "ModifyOtherBorder")
             Throw
         Catch ex As Exception
-            Dim apk As New WindowsApplicationException("Une erreur est survenue durant la vérification de la fonction TopBorder du point : " & Me.GetType.ToString, ex)
-            apk.ErrorNumber = CInt(enuExceptionNumber.AU3x8506_ModifyOtherBorder_Error)
-            Trace.TraceError("Error : " & apk.ToString)
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la vérification de la fonction TopBorder du point : " & Me.GetType.ToString, ex)
+            wae.ErrorNumber = CInt(enuExceptionNumber.AU3x8506_ModifyOtherBorder_Error)
+            Trace.TraceError("Error : " & wae.ToString)
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "ModifyOtherBorder")
-            Throw apk
+            Throw wae
         Finally
             row2 = Nothing
             row3 = Nothing
@@ -584,11 +584,11 @@ Class AU3x8506
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "ColorsOK")
             Throw
         Catch ex As Exception
-            Dim apk As New WindowsApplicationException("Une erreur est survenue durant la vérification de la fonction ColorsOK du point : " & Me.GetType.ToString, ex)
-            apk.ErrorNumber = CInt(enuExceptionNumber.AU3x8506_ColorsOK_Error)
-            Trace.TraceError("Error : " & apk.ToString)
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la vérification de la fonction ColorsOK du point : " & Me.GetType.ToString, ex)
+            wae.ErrorNumber = CInt(enuExceptionNumber.AU3x8506_ColorsOK_Error)
+            Trace.TraceError("Error : " & wae.ToString)
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "ColorsOK")
-            Throw apk
+            Throw wae
         End Try
     End Function
 

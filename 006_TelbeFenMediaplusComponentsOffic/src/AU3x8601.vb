@@ -111,16 +111,16 @@ Partial Class AU3x8601
 
         TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.Tools.TraceHelp.DebutTrace(Me.GetType().ToString(), "Init")
 
-        Dim zoCopy As TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileInfos
+        Dim fileToCopy As TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileInfos
         Try
 
             ' Copie
-            Dim azoCopy As New TelbeFen.Mediaplus.Client.Plugin.Base.Component.FolderInfos() With {.SourceFolder = Me.Paths.SourceFilePath, _
+            Dim folderToCopy As New TelbeFen.Mediaplus.Client.Plugin.Base.Component.FolderInfos() With {.SourceFolder = Me.Paths.SourceFilePath, _
                                                              .DestinationFolder = Me.Paths.WorkingFolder(Me.Resources)}
-            zoCopy = New TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileInfos(Me.Resources.GetStringValue("File_SourceName_1"), _
+            fileToCopy = New TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileInfos(Me.Resources.GetStringValue("File_SourceName_1"), _
                                                   Me.Resources.GetStringValue("File_DestinationName_1"))
-            azoCopy.FileInfosList.Add(zoCopy)
-            TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileSystem.FileCopy(azoCopy)
+            folderToCopy.FileInfosList.Add(fileToCopy)
+            TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileSystem.FileCopy(folderToCopy)
 
             'Ouverture du fichier de travail
             Me.document = My.Component.ApplicationManager.Application.Documents.Open(Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")))
@@ -148,7 +148,7 @@ Partial Class AU3x8601
             Throw exp
         Finally
             ' This runs on both success and failure. It only drops the local reference.
-            zoCopy = Nothing
+            fileToCopy = Nothing
         End Try
 
         TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Init")

@@ -69,10 +69,10 @@ Class AU3x8604
 
             ' The application is validated before anything is touched. A non-Ok state returns
             ' before the working folder is emptied or the user parameters are saved.
-            Dim myWorst As Base.AssignedUnit.ReadyState = My.Component.PreInit.IsValidApplication(resources)
-            If myWorst.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+            Dim myReadyState As Base.AssignedUnit.ReadyState = My.Component.PreInit.IsValidApplication(resources)
+            If myReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
-                Return myWorst
+                Return myReadyState
             End If
 
 
@@ -201,66 +201,66 @@ Class AU3x8604
             'Vérifie que :
             '- seuls les processus applicatifs sont ouverts 
             '- il faut absolument que le chemin soit correct 
-            Dim myWorst As Base.AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks(resources, False)
-            If myWorst.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+            Dim myReadyState As Base.AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks(resources, False)
+            If myReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
-                Return myWorst
+                Return myReadyState
             End If
 
             'On réactive l'application
             My.Component.ApplicationManager.Activate()
 
             'Récupère l'objet représentant le fichier 
-            myWorst = My.Component.PreTest.GetDocument(resources, document, Paths.WorkingFile(resources, resources.GetStringValue("File_DestinationName_1")), Paths)
-            If myWorst.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+            myReadyState = My.Component.PreTest.GetDocument(resources, document, Paths.WorkingFile(resources, resources.GetStringValue("File_DestinationName_1")), Paths)
+            If myReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
-                Return myWorst
+                Return myReadyState
             End If
 
             'Vérifie que le document  est actif 
-            myWorst = My.Component.PreTest.IsDocumentActive(resources, document)
-            If myWorst.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+            myReadyState = My.Component.PreTest.IsDocumentActive(resources, document)
+            If myReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
-                Return myWorst
+                Return myReadyState
             End If
 
             'Vérifie qu'il n'a pas modifié la vue 
-            myWorst = My.Component.PreTest.ViewIncorrect(resources)
-            If myWorst.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+            myReadyState = My.Component.PreTest.ViewIncorrect(resources)
+            If myReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
-                Return myWorst
+                Return myReadyState
             End If
 
             'Vérifie que chaque signet est existe 
-            myWorst = My.Component.PreTest.BookmarkExists(resources, document, New String() {"e01", "s01"})
-            If myWorst.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+            myReadyState = My.Component.PreTest.BookmarkExists(resources, document, New String() {"e01", "s01"})
+            If myReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
 
-                Return myWorst
+                Return myReadyState
             End If
 
             'Verifie que les shapes sont les shapes du fichier insere ou d'un document externe non supprimes
-            myWorst = My.Component.PreTest.hasShapesOk(resources, document)
-            If myWorst.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+            myReadyState = My.Component.PreTest.hasShapesOk(resources, document)
+            If myReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
 
-                Return myWorst
+                Return myReadyState
             End If
 
             'Vérifie que le vignette a été correctement supprimée
-            myWorst = isPreTest604Ok(document)
-            If myWorst.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+            myReadyState = isPreTest604Ok(document)
+            If myReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
 
-                Return myWorst
+                Return myReadyState
             End If
 
             'On verifie que le theme du document a ete correctement supprimee
-            myWorst = My.Component.PreTest.isCorrectTheme(resources, initThemeProperties, document.DocumentTheme)
-            If myWorst.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+            myReadyState = My.Component.PreTest.isCorrectTheme(resources, initThemeProperties, document.DocumentTheme)
+            If myReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
 
-                Return myWorst
+                Return myReadyState
             End If
 
 
@@ -288,15 +288,15 @@ Class AU3x8604
             'Vérifie que 
             '- le fichier source a été fermé
             '- aucune boîte de dialogue n'est affichée
-            Dim myWorst As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(resources, False)
+            Dim myReadyState As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(resources, False)
             ' Any non-Ok state ends TestComplete before the settings are restored or the files are
             ' closed. Only the Error state gets the extra cleanup below.
-            If myWorst.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+            If myReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 'Si le fichier source n'est pas fermé, le supprimer pour éviter qu'il ne puisse 
                 ' être ouvert applicativement au redémarrage de l'application. Il est en effet 
                 ' inscrit dans le fichier idfproom.dat
-                If myWorst.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.None Then
+                If myReadyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     ' Closes the files in both working folders, using the same two WorkingFolder
                     ' calls as the normal path further down.
                     Dim closeState As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(resources), Paths.WorkingFolder(resources, False), resources)
@@ -311,7 +311,7 @@ Class AU3x8604
 
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
 
-                Return myWorst
+                Return myReadyState
 
             End If
 
@@ -323,36 +323,36 @@ Class AU3x8604
             My.Component.TestComplete.CloseWorkingFile(resources, 1)
 
             'Fermeture de tout autre document
-            myWorst = My.Component.TestComplete.CloseOtherFiles(resources)
+            myReadyState = My.Component.TestComplete.CloseOtherFiles(resources)
             ' At this point the working file is already closed and the document display options
             ' are restored. The user parameters are restored only after this check passes.
-            If myWorst.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+            If myReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
 
-                Return myWorst
+                Return myReadyState
             End If
 
             'Restauration des paramètres de l'utilisateur 
             My.Component.TestComplete.RestoreUserParameters(userParameters)
 
             ' Fermeture des fichiers dans les dossiers JALRALOR
-            myWorst = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(resources), Paths.WorkingFolder(resources, False), resources)
+            myReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(resources), Paths.WorkingFolder(resources, False), resources)
             ' Runs after RestoreUserParameters. A failure here leaves the user parameters restored
             ' but skips FinalTasks.
-            If myWorst.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+            If myReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
 
-                Return myWorst
+                Return myReadyState
             End If
 
             ' Les tâches suivantes doivent impérativement être exécutées en dernier
             '
             ' a) Fermeture des documents supplémentaires et réinitialisation des paramètres
-            myWorst = My.Component.TestComplete.FinalTasks(resources)
-            If myWorst.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+            myReadyState = My.Component.TestComplete.FinalTasks(resources)
+            If myReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
 
-                Return myWorst
+                Return myReadyState
             End If
 
 

@@ -210,9 +210,9 @@ Friend Class AU3x8810
 
             ' All five bookmarks must exist. One name is a literal, three come from the resource
             ' enum, and one comes from the base resources.
-            Dim DumptyBookmarNames() As String = New String() {"s01", ResourceManager.Bookmarks.MacNeice.ToString, ResourceManager.Bookmarks.OBrien.ToString,
+            Dim bookmarkNames() As String = New String() {"s01", ResourceManager.Bookmarks.MacNeice.ToString, ResourceManager.Bookmarks.OBrien.ToString,
                                                                ResourceManager.Bookmarks.Yeats.ToString, Me.Resources.GetBaseStringValue("var_bookmarkInfo_Name")}
-            rsPreTest = My.Component.PreTest.BookmarkExists(Me.Resources, Me.document, DumptyBookmarNames)
+            rsPreTest = My.Component.PreTest.BookmarkExists(Me.Resources, Me.document, bookmarkNames)
             If rsPreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rsPreTest

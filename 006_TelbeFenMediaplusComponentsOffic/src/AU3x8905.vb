@@ -88,13 +88,13 @@ Partial Friend Class AU3x8905
         TraceHelp.DebutTrace(Me.GetType().ToString(), "Init")
         Dim FileInfo As FileInfos
         Try
-            Dim ffiServer As FolderInfos = New FolderInfos() With {.SourceFolder = Paths.SourceFilePath, .DestinationFolder = Paths.WorkingFolder(Resources)}
+            Dim copyInfos As FolderInfos = New FolderInfos() With {.SourceFolder = Paths.SourceFilePath, .DestinationFolder = Paths.WorkingFolder(Resources)}
 
             FileInfo = New FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
 
-            ffiServer.FileInfosList.Add(FileInfo)
+            copyInfos.FileInfosList.Add(FileInfo)
 
-            FileSystem.FileCopy(ffiServer)
+            FileSystem.FileCopy(copyInfos)
 
             ' The working copy is opened, not the source file, so the learner never edits the
             ' source.

@@ -212,9 +212,9 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2013.Word
                                 ' An active document with an empty Path has no file behind it, so
                                 ' the view is applied to the helper document opened below rather
                                 ' than to that document.
-                                If (CType(AssignedUnits.My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Word.Application).ActiveDocument.Path = "") Then
-                                    Dim tmp = CType(AssignedUnits.My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Word.Application).ActiveDocument
-                                    Dim documents = CType(AssignedUnits.My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Word.Application).Documents
+                                If (AssignedUnits.My.Component.ApplicationManager.Application.ActiveDocument.Path = "") Then
+                                    Dim tmp = AssignedUnits.My.Component.ApplicationManager.Application.ActiveDocument
+                                    Dim documents = AssignedUnits.My.Component.ApplicationManager.Application.Documents
                                     ' The helper document is read from SourceFilePath. If it
                                     ' cannot be opened, Open throws and the catch below wraps the
                                     ' error with Manager_BeforeQuit_Error.
@@ -275,13 +275,13 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2013.Word
                                     GC.Collect()
                                     GC.WaitForPendingFinalizers()
                                 Else
-                                    CType(AssignedUnits.My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Word.Application).ActiveDocument.ActiveWindow.View.Type = CType(AssignedUnits.My.Component.ApplicationManager.currentView, Microsoft.Office.Interop.Word.WdViewType)
-                                    If Not CType(AssignedUnits.My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Word.Application).ActiveDocument.ActiveWindow.View.Type = Microsoft.Office.Interop.Word.WdViewType.wdReadingView Then
-                                        CType(AssignedUnits.My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Word.Application).ActiveDocument.ActiveWindow.View.Zoom.Percentage = AssignedUnits.My.Component.ApplicationManager.currentZoomPercent
+                                    AssignedUnits.My.Component.ApplicationManager.Application.ActiveDocument.ActiveWindow.View.Type = CType(AssignedUnits.My.Component.ApplicationManager.currentView, Microsoft.Office.Interop.Word.WdViewType)
+                                    If Not AssignedUnits.My.Component.ApplicationManager.Application.ActiveDocument.ActiveWindow.View.Type = Microsoft.Office.Interop.Word.WdViewType.wdReadingView Then
+                                        AssignedUnits.My.Component.ApplicationManager.Application.ActiveDocument.ActiveWindow.View.Zoom.Percentage = AssignedUnits.My.Component.ApplicationManager.currentZoomPercent
                                     End If
                                 End If
                             Else
-                                Dim documents = CType(AssignedUnits.My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Word.Application).Documents
+                                Dim documents = AssignedUnits.My.Component.ApplicationManager.Application.Documents
                                 Dim fname As Object = Path.Combine(Me.Paths.SourceFilePath, "JALRALOR.docx")
                                 Dim confirmConversion As Object = System.Reflection.Missing.Value
                                 Dim [readOnly] As Object = System.Reflection.Missing.Value
@@ -321,7 +321,7 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2013.Word
                                 If Not doc.ActiveWindow.View.Type = Microsoft.Office.Interop.Word.WdViewType.wdReadingView Then
                                     ' Here the zoom goes to the application's ActiveDocument,
                                     ' while the view type above was set on doc.
-                                    CType(AssignedUnits.My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Word.Application).ActiveDocument.ActiveWindow.View.Zoom.Percentage = AssignedUnits.My.Component.ApplicationManager.currentZoomPercent
+                                    AssignedUnits.My.Component.ApplicationManager.Application.ActiveDocument.ActiveWindow.View.Zoom.Percentage = AssignedUnits.My.Component.ApplicationManager.currentZoomPercent
                                 End If
 
                                 doc.Close(SaveChanges:=False, OriginalFormat:=System.Reflection.Missing.Value, RouteDocument:=System.Reflection.Missing.Value)   'Don't save the document
@@ -376,7 +376,7 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2013.Word
                 If (Not (AssignedUnits.My.Component.ApplicationManager.Application Is Nothing)) Then
                     ' Errors from Word are swallowed, so restoring redraw never throws; it is
                     ' skipped when no application is attached.
-                    CType(AssignedUnits.My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Word.Application).ScreenUpdating = True
+                    AssignedUnits.My.Component.ApplicationManager.Application.ScreenUpdating = True
                 End If
             Catch ex As Exception
 
@@ -389,7 +389,7 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2013.Word
                 If (Not (AssignedUnits.My.Component.ApplicationManager.Application Is Nothing)) Then
                     ' Errors from Word are swallowed, so suspending redraw never throws; it is
                     ' skipped when no application is attached.
-                    CType(AssignedUnits.My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Word.Application).ScreenUpdating = False
+                    AssignedUnits.My.Component.ApplicationManager.Application.ScreenUpdating = False
                 End If
             Catch ex As Exception
 

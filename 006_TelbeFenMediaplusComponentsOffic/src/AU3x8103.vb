@@ -79,9 +79,8 @@ Friend Class AU3x8103
                 Return ReadyState
             End If
 
-            Dim processName As String = Resources.ApplicationProcessName
 
-            My.Component.PreInit.CommonTasks(processName, Resources, Nothing)
+            My.Component.PreInit.CommonTasks(Resources.ApplicationProcessName, Resources, Nothing)
 
             'Sauvegarde des parametres utilisateur
             userParameters = My.Component.PreInit.SaveUserParameters(Resources)

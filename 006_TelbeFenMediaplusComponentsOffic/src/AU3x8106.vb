@@ -118,9 +118,8 @@ Partial Friend Class AU3x8106
             Client.Plugin.Base.Component.FileSystem.EmptyTheFolder(Me.Paths(Me.Resources, False))
 
             Dim strProcessName As String = Resources.ApplicationProcessName
-            Dim rsmVersion3 As Client.Plugin.Base.V1.AssignedUnit.ResourceManager = Me.Resources
             Dim auReference As My.Component.PreInit.AU101 = Nothing
-            My.Component.PreInit.CommonTasks(strProcessName, rsmVersion3, auReference)
+            My.Component.PreInit.CommonTasks(strProcessName, Me.Resources, auReference)
 
             ' sauvegarde des parametres utilisateur
             Me.userParameters = My.Component.PreInit.SaveUserParameters(Me.Resources)

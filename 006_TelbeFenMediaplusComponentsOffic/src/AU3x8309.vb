@@ -81,8 +81,7 @@ Friend Class AU3x8309 : Inherits AssignedUnitModel
             Client.Plugin.Base.Component.FileSystem.EmptyTheFolder(Paths(Me.Resources, False))
 
             Dim applicationProcessName As String = Me.Resources.ApplicationProcessName()
-            Dim plResources As Client.Plugin.Base.V1.AssignedUnit.ResourceManager = Me.Resources
-            My.Component.PreInit.CommonTasks(applicationProcessName, plResources, Nothing)
+            My.Component.PreInit.CommonTasks(applicationProcessName, Me.Resources, Nothing)
             ' Saved before Init and InitComplete change anything, and handed back to
             ' RestoreUserParameters in TestComplete.
             Me.userParameters = My.Component.PreInit.SaveUserParameters(Me.Resources)

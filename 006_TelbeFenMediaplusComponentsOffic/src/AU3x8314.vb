@@ -64,8 +64,7 @@ Friend Class AU3x8314
       FileSystem.EmptyTheFolder(Paths(Resources, False))
 
       Dim applicationProcessName As String = Resources.ApplicationProcessName
-      Dim resourcesResourceManager As Client.Plugin.Base.V1.AssignedUnit.ResourceManager = Resources
-      My.Component.PreInit.CommonTasks(applicationProcessName, resourcesResourceManager, CType(Nothing, My.Component.PreInit.AU101))
+      My.Component.PreInit.CommonTasks(applicationProcessName, Resources, Nothing)
 
       ' The learner's settings are captured here, before the exercise changes them. TestComplete
       ' restores them. If PreInit returns early above, the field stays Nothing.

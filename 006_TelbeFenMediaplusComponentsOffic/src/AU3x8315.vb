@@ -79,9 +79,8 @@ Friend Class AU3x8315
                'Vidage du répertoire de travail
                TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileSystem.EmptyTheFolder(Me.Paths(Me.Resources, False))
 
-               Dim nomApp As String = Me.Resources.ApplicationProcessName
 
-               My.Component.PreInit.CommonTasks(nomApp, Me.Resources, Nothing)
+               My.Component.PreInit.CommonTasks(Me.Resources.ApplicationProcessName, Me.Resources, Nothing)
 
                ' Saved here, before Init changes anything, so that TestComplete can restore the
                ' learner's own settings.

@@ -65,8 +65,7 @@ Friend Class AU3x8505
             ' The working folder is emptied before Init copies into it, so files left from an
             ' earlier run are gone.
             Client.Plugin.Base.Component.FileSystem.EmptyTheFolder(Me.Paths(Me.Resources))
-            Dim strApplicationProcessName As String = Me.Resources.ApplicationProcessName
-            My.Component.PreInit.CommonTasks(strApplicationProcessName, Me.Resources)
+            My.Component.PreInit.CommonTasks(Me.Resources.ApplicationProcessName, Me.Resources)
 
             'Recuperation des parametres utilisateurs
             Me.userParameters = My.Component.PreInit.SaveUserParameters(Me.Resources)

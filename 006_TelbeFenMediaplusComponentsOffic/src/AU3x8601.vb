@@ -69,8 +69,7 @@ Partial Class AU3x8601
             TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileSystem.EmptyTheFolder(Me.Paths(Me.Resources, False))
 
             ' Gestion des comportements Communes des AU
-            Dim lzsApp As String = Me.Resources.ApplicationProcessName
-            My.Component.PreInit.CommonTasks(lzsApp, Me.Resources, Nothing)
+            My.Component.PreInit.CommonTasks(Me.Resources.ApplicationProcessName, Me.Resources, Nothing)
 
             'Sauvegarde des paramètres utilisateur
             Me.userParameters = My.Component.PreInit.SaveUserParameters(Resources)

@@ -87,9 +87,8 @@ Friend Class _AUModel
             '[Cleaning Folders]
             BaseComponent.FileSystem.EmptyTheFolder(Paths(Resources, False))
 
-            Dim prog As String = Resources.ApplicationProcessName
 
-            My.Component.PreInit.CommonTasks(prog, Resources, Nothing)
+            My.Component.PreInit.CommonTasks(Resources.ApplicationProcessName, Resources, Nothing)
             ' This must run before Init and TestComplete, which both use the saved parameters.
             auUserParameters = My.Component.PreInit.SaveUserParameters(Resources)
             '[END Custom_preinit_code]

@@ -54,7 +54,7 @@ Friend Class AU3x8218
             currentReadyState = My.Component.PreInit.IsValidApplication(Resources)
             ' In every phase, a ReadyState other than 1 is handed back to the caller at once,
             ' and the remaining steps of that phase do not run.
-            If Not currentReadyState.ReadyState = 1 Then
+            If Not currentReadyState.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return currentReadyState
             End If
@@ -174,7 +174,7 @@ Friend Class AU3x8218
             ' document, whether it is active, the view, and the bookmarks. The first failure
             ' ends the phase.
             currentReadyState = My.Component.PreTest.CommonTasks(Resources, False)
-            If Not currentReadyState.ReadyState = 1 Then
+            If Not currentReadyState.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return currentReadyState
             End If
@@ -183,18 +183,18 @@ Friend Class AU3x8218
             My.Component.ApplicationManager.Activate()
 
             currentReadyState = My.Component.PreTest.GetDocument(Resources, document, Paths.WorkingFile(Me.Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If Not currentReadyState.ReadyState = 1 Then
+            If Not currentReadyState.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return currentReadyState
             End If
             currentReadyState = My.Component.PreTest.IsDocumentActive(Resources, document)
-            If Not currentReadyState.ReadyState = 1 Then
+            If Not currentReadyState.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return currentReadyState
             End If
 
             currentReadyState = My.Component.PreTest.ViewIncorrect(Resources)
-            If Not currentReadyState.ReadyState = 1 Then
+            If Not currentReadyState.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return currentReadyState
             End If
@@ -202,7 +202,7 @@ Friend Class AU3x8218
             ' All three bookmarks must exist in the practice file. t01 is also the target of
             ' the jump in InitComplete.
             currentReadyState = My.Component.PreTest.BookmarkExists(Resources, document, {"e01", "s01", "t01"})
-            If Not currentReadyState.ReadyState = 1 Then
+            If Not currentReadyState.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return currentReadyState
             End If
@@ -232,12 +232,12 @@ Friend Class AU3x8218
             Dim currentReadyState As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
             'Exécute les tâches communes et restaure les paramétres de style et de style rapide :
             currentReadyState = My.Component.TestComplete.CommonTasks(Resources, False)
-            If Not currentReadyState.ReadyState = 1 Then
+            If Not currentReadyState.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only state 0 closes the files left in the working and export folders before
                 ' returning. Any other state that is not 1 returns without closing them.
-                If currentReadyState.ReadyState = 0 Then 'Echec lors du poste test.
+                If currentReadyState.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then 'Echec lors du poste test.
                     currentReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Me.Resources), Paths.SourceFolder(Me.Resources, False), Me.Resources)
-                    If Not currentReadyState.ReadyState = 1 Then
+                    If Not currentReadyState.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return currentReadyState
 
@@ -255,7 +255,7 @@ Friend Class AU3x8218
             ' An early return here also skips RestoreUserParameters, the folder cleanup and
             ' FinalTasks below.
             currentReadyState = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If Not currentReadyState.ReadyState = 1 Then
+            If Not currentReadyState.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return currentReadyState
             End If
@@ -266,13 +266,13 @@ Friend Class AU3x8218
             ' The working and export folders are cleared only after the user parameters have
             ' been restored.
             currentReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Me.Resources), Paths.SourceFolder(Me.Resources, False), Me.Resources)
-            If Not currentReadyState.ReadyState = 1 Then
+            If Not currentReadyState.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return currentReadyState
             End If
 
             currentReadyState = My.Component.TestComplete.FinalTasks(Resources)
-            If Not currentReadyState.ReadyState = 1 Then
+            If Not currentReadyState.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return currentReadyState
             End If

@@ -134,7 +134,7 @@ Partial Friend Class AU3x8219
             Throw
         Catch errorException As Exception
             Dim pioBaseException As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, errorException)
-            pioBaseException.ErrorNumber = 74521480
+            pioBaseException.ErrorNumber = enuExceptionNumber.AU3x8219_PreInit_Error
 
             Trace.TraceError("Error : " + pioBaseException.ToString)
 
@@ -214,7 +214,7 @@ Partial Friend Class AU3x8219
             Throw
         Catch ex As System.Exception
             Dim err As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " + Me.GetType.ToString, ex)
-            err.ErrorNumber = 74521481
+            err.ErrorNumber = enuExceptionNumber.AU3x8219_Init_Error
             Trace.TraceError("Error : " + err.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
 
@@ -248,7 +248,7 @@ Partial Friend Class AU3x8219
             Throw
         Catch ex As System.Exception
             Dim err As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " + Me.GetType.ToString, ex)
-            err.ErrorNumber = 74521482
+            err.ErrorNumber = enuExceptionNumber.AU3x8219_InitComplete_Error
             Trace.TraceError("Error : " + err.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
 
@@ -334,7 +334,7 @@ Partial Friend Class AU3x8219
             Throw
         Catch ex As System.Exception
             Dim pioBaseException As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " + Me.GetType.ToString, ex)
-            pioBaseException.ErrorNumber = 74521483
+            pioBaseException.ErrorNumber = enuExceptionNumber.AU3x8219_PreTest_Error
 
             Trace.TraceError("Error : " + pioBaseException.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
@@ -509,7 +509,7 @@ Partial Friend Class AU3x8219
             Throw
         Catch ex As System.Exception
             Dim pioBaseException As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " + Me.GetType.ToString, ex)
-            pioBaseException.ErrorNumber = 74521484
+            pioBaseException.ErrorNumber = enuExceptionNumber.AU3x8219_Test_Error
 
             Trace.TraceError("Error : " + pioBaseException.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "Test")
@@ -607,7 +607,7 @@ Partial Friend Class AU3x8219
             Throw
         Catch ex As System.Exception
             Dim err As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " + Me.GetType.ToString, ex)
-            err.ErrorNumber = 74521485
+            err.ErrorNumber = enuExceptionNumber.AU3x8219_TestComplete_Error
             Trace.TraceError("Error : " + err.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
 
@@ -707,7 +707,7 @@ Partial Friend Class AU3x8219
             Throw
         Catch ex As System.Exception
             Dim pioBaseException As New WindowsApplicationException("Une erreur est survenue durant la vérification de la fonction ContentHeaderOK du point : " + Me.GetType.ToString, ex)
-            pioBaseException.ErrorNumber = 74521487
+            pioBaseException.ErrorNumber = enuExceptionNumber.AU3x8219_ContentHeaderOK_Error
 
             Trace.TraceError("Error : " + pioBaseException.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "ContentHeaderOK")
@@ -751,7 +751,7 @@ Partial Friend Class AU3x8219
             Throw
         Catch ex As System.Exception
             Dim pioBaseException As New WindowsApplicationException("Une erreur est survenue durant la vérification de la fonction DeleteSpecialCaracter du point : " + Me.GetType.ToString, ex)
-            pioBaseException.ErrorNumber = 74521488
+            pioBaseException.ErrorNumber = enuExceptionNumber.AU3x8219_DeleteSpecialCaracter_Error
 
             Trace.TraceError("Error : " + pioBaseException.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "DeleteSpecialCaracter")
@@ -864,7 +864,7 @@ Partial Friend Class AU3x8219
             Throw
         Catch ex As System.Exception
             Dim pioBaseException As New WindowsApplicationException("Une erreur est survenue durant la vérification de la fonction BuildingBlockOK du point : " + Me.GetType.ToString, ex)
-            pioBaseException.ErrorNumber = 74521486
+            pioBaseException.ErrorNumber = enuExceptionNumber.AU3x8219_BuildingBlockOK_Error
 
             Trace.TraceError("Error : " + pioBaseException.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "BuildingBlockOK")

@@ -59,7 +59,7 @@ Partial Friend Class AU3x8503
             res = My.Component.PreInit.IsValidApplication(Me.Resources)
             ' State 1 means continue. Any other state is handed back to the caller at once, and
             ' MyBase.PreInit is then not called.
-            If Not res.ReadyState = 1 Then
+            If Not res.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return res
             End If
@@ -180,7 +180,7 @@ Partial Friend Class AU3x8503
 
             'Common taks for all AU's
             res = My.Component.PreTest.CommonTasks(Me.Resources, False)
-            If Not res.ReadyState = 1 Then
+            If Not res.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return res
             End If
@@ -189,27 +189,27 @@ Partial Friend Class AU3x8503
 
             'We get the document we work on
             res = My.Component.PreTest.GetDocument(Me.Resources, Me.document, Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Me.Paths)
-            If Not res.ReadyState = 1 Then
+            If Not res.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return res
             End If
 
             'We test if the workingFile is Active
             res = My.Component.PreTest.IsDocumentActive(Me.Resources, Me.document)
-            If Not res.ReadyState = 1 Then
+            If Not res.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return res
             End If
 
             'We test if the view is the Normal View
             res = My.Component.PreTest.ViewIncorrect(Me.Resources)
-            If Not res.ReadyState = 1 Then
+            If Not res.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return res
             End If
 
             res = My.Component.PreTest.BookmarkExists(Me.Resources, Me.document, New String() {"e01", "s01"})
-            If Not res.ReadyState = 1 Then
+            If Not res.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return res
             End If
@@ -217,7 +217,7 @@ Partial Friend Class AU3x8503
             ' The table shape is checked only after the document, its active state, the view and
             ' the bookmarks have passed.
             res = Me.isTableOK503(Me.Resources, Me.document)
-            If Not res.ReadyState = 1 Then
+            If Not res.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return res
             End If
@@ -345,14 +345,14 @@ Partial Friend Class AU3x8503
 
             ' When CommonTasks returns anything other than 1, the user and document parameters are
             ' not restored here.
-            If Not res.ReadyState = 1 Then
+            If Not res.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'We close all the files except those in the Jalralor folders
-                If res.ReadyState = 0 Then
+                If res.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim closeResult As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
 
                     'We close all the working Files except those in the Jalralor folders
                     closeResult = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths(Me.Resources), Me.Resources)
-                    If Not closeResult.ReadyState = 1 Then
+                    If Not closeResult.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return closeResult
                     End If
@@ -370,7 +370,7 @@ Partial Friend Class AU3x8503
 
             'We close the other documents
             res = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If Not res.ReadyState = 1 Then
+            If Not res.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return res
             End If
@@ -382,14 +382,14 @@ Partial Friend Class AU3x8503
             res = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths(Me.Resources), Me.Resources)
             ' This is the same close that the state 0 path above makes, reached here only on the
             ' normal path.
-            If Not res.ReadyState = 1 Then
+            If Not res.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return res
             End If
 
             'Fermeture de l'application si nécessaire et lancement du navigateur
             res = My.Component.TestComplete.FinalTasks(Me.Resources)
-            If Not res.ReadyState = 1 Then
+            If Not res.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return res
             End If

@@ -60,7 +60,7 @@ Partial Friend Class AU3x8606
             preInitResult = My.Component.PreInit.IsValidApplication(Me.Resources)
             ' A state other than 1 ends the phase without an exception. The working folder is
             ' then neither emptied nor are user parameters saved.
-            If preInitResult.ReadyState <> 1 Then
+            If preInitResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return preInitResult
@@ -190,7 +190,7 @@ Partial Friend Class AU3x8606
 
             'Pré-test neutre
             preTestResult = My.Component.PreTest.CommonTasks(Me.Resources, False)
-            If preTestResult.ReadyState <> 1 Then
+            If preTestResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 
                 Return preTestResult
@@ -202,7 +202,7 @@ Partial Friend Class AU3x8606
 
             'Teste l'existence du fichier en cours
             preTestResult = My.Component.PreTest.GetDocument(Me.Resources, Me.document, Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If preTestResult.ReadyState <> 1 Then
+            If preTestResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 
                 Return preTestResult
@@ -211,7 +211,7 @@ Partial Friend Class AU3x8606
 
             'Vérifie si le document est actif et affecte le document à la propriété
             preTestResult = My.Component.PreTest.IsDocumentActive(Me.Resources, Me.document)
-            If preTestResult.ReadyState <> 1 Then
+            If preTestResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 
                 Return preTestResult
@@ -219,7 +219,7 @@ Partial Friend Class AU3x8606
 
             'Teste l'affichage correct du mode lecture
             preTestResult = My.Component.PreTest.ViewIncorrect(Me.Resources)
-            If preTestResult.ReadyState <> 1 Then
+            If preTestResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 
                 Return preTestResult
@@ -227,7 +227,7 @@ Partial Friend Class AU3x8606
 
             'Cherche le signet e01
             preTestResult = My.Component.PreTest.BookmarkExists(Me.Resources, Me.document, {"e01"})
-            If preTestResult.ReadyState <> 1 Then
+            If preTestResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 
                 Return preTestResult
@@ -236,7 +236,7 @@ Partial Friend Class AU3x8606
             'Vérifie que le premier objet permet de lancer l'unité
             'les autres doivent composés le schéma
             preTestResult = My.Component.PreTest.hasShapesOk(Me.Resources, Me.document)
-            If preTestResult.ReadyState <> 1 Then
+            If preTestResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 
                 Return preTestResult
@@ -245,7 +245,7 @@ Partial Friend Class AU3x8606
             ' This is the check specific to this unit. It runs only once the generic document,
             ' view, bookmark and shape checks have passed.
             preTestResult = isPreTest606Ok(Me.document)
-            If preTestResult.ReadyState <> 1 Then
+            If preTestResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return preTestResult
             End If
@@ -253,7 +253,7 @@ Partial Friend Class AU3x8606
             ' The current theme is compared with the snapshot taken in InitComplete, so the
             ' unit must have passed through InitComplete before PreTest runs.
             preTestResult = My.Component.PreTest.isCorrectTheme(Me.Resources, Me.initThemeProperties, Me.document.DocumentTheme)
-            If preTestResult.ReadyState <> 1 Then
+            If preTestResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return preTestResult
             End If
@@ -281,13 +281,13 @@ Partial Friend Class AU3x8606
             resultTestComplete = My.Component.TestComplete.CommonTasks(Me.Resources, False)
             ' Only state 0 sweeps the working folders before returning. Any other state other
             ' than 1 returns directly and leaves the files open.
-            If resultTestComplete.ReadyState <> 1 Then
+            If resultTestComplete.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Ferme toutes  les fenêtres ouvertes par erreur
-                If resultTestComplete.ReadyState = 0 Then
+                If resultTestComplete.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     ' Stray files are closed before the failing state is returned. If that
                     ' sweep fails too, its own state is returned instead of the original one.
                     Dim resultCloseAllFilesInJalralorFolders As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths(Me.Resources, False), Me.Resources)
-                    If resultCloseAllFilesInJalralorFolders.ReadyState <> 1 Then
+                    If resultCloseAllFilesInJalralorFolders.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
 
                         Return resultCloseAllFilesInJalralorFolders
@@ -309,7 +309,7 @@ Partial Friend Class AU3x8606
             ' The settings tied to the document are restored before CloseWorkingFile, while
             ' the working file is still open. CloseOtherFiles runs only after the working file
             ' has been closed.
-            If resultTestComplete.ReadyState <> 1 Then
+            If resultTestComplete.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
 
                 Return resultTestComplete
@@ -321,7 +321,7 @@ Partial Friend Class AU3x8606
             ' This sweep runs after RestoreUserParameters. If it fails, the phase returns with
             ' the user's application settings already restored, but FinalTasks has not run.
             resultTestComplete = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths(Me.Resources, False), Me.Resources)
-            If resultTestComplete.ReadyState <> 1 Then
+            If resultTestComplete.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
 
                 Return resultTestComplete
@@ -329,7 +329,7 @@ Partial Friend Class AU3x8606
 
             'Remet à null toutes les variables instanciées par JALRALOR_MANAGER
             resultTestComplete = My.Component.TestComplete.FinalTasks(Me.Resources)
-            If resultTestComplete.ReadyState <> 1 Then
+            If resultTestComplete.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
 
                 Return resultTestComplete

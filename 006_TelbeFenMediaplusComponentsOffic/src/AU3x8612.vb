@@ -73,7 +73,7 @@ Friend Class AU3x8612
             oReadyState = My.Component.PreInit.IsValidApplication(Resources)
             ' A ReadyState of 1 means ready. Any other state is returned as is, and the folder
             ' is left untouched and no settings are saved.
-            If oReadyState.ReadyState <> 1 Then
+            If oReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Call Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return oReadyState
             End If
@@ -263,7 +263,7 @@ Friend Class AU3x8612
             ' the rest skipped. The bookmark check therefore only runs on the active document
             ' in an accepted view.
             oReadyState = My.Component.PreTest.CommonTasks(Resources)
-            If oReadyState.ReadyState <> 1 Then
+            If oReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Call Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return oReadyState
             End If
@@ -275,7 +275,7 @@ Friend Class AU3x8612
             ' Récupération de l'instance du document courant
             ' --
             oReadyState = My.Component.PreTest.GetDocument(Resources, document, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If oReadyState.ReadyState <> 1 Then
+            If oReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Call Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return oReadyState
             End If
@@ -283,7 +283,7 @@ Friend Class AU3x8612
             ' Vérification que le document cible est le document actif
             ' --
             oReadyState = My.Component.PreTest.IsDocumentActive(Resources, document)
-            If oReadyState.ReadyState <> 1 Then
+            If oReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Call Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return oReadyState
             End If
@@ -291,7 +291,7 @@ Friend Class AU3x8612
             ' Vérification du mode d'affichage
             ' --
             oReadyState = My.Component.PreTest.ViewIncorrect(Resources)
-            If oReadyState.ReadyState <> 1 Then
+            If oReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Call Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return oReadyState
             End If
@@ -299,7 +299,7 @@ Friend Class AU3x8612
             ' Vérification de l'existence des signets
             ' --
             oReadyState = My.Component.PreTest.BookmarkExists(Resources, document, {"e01", "t01", "s01"})
-            If oReadyState.ReadyState <> 1 Then
+            If oReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Call Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return oReadyState
             End If
@@ -346,15 +346,15 @@ Friend Class AU3x8612
             ''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
 
             oReadyState = My.Component.TestComplete.CommonTasks(Resources)
-            If oReadyState.ReadyState <> 1 Then
+            If oReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' A state of 0 from the common tasks still closes every file in the working
                 ' and source folders before returning. If that close fails, its state is
                 ' returned instead of the original one. Any other non-1 state returns without
                 ' closing anything.
-                If oReadyState.ReadyState = 0 Then
+                If oReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim oCloseReadyState As Client.Plugin.Base.AssignedUnit.ReadyState
                     oCloseReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
-                    If oCloseReadyState.ReadyState <> 1 Then
+                    If oCloseReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Call Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                         Return oCloseReadyState
                     End If
@@ -371,7 +371,7 @@ Friend Class AU3x8612
             Call My.Component.TestComplete.CloseWorkingFile(Resources)
 
             oReadyState = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If oReadyState.ReadyState <> 1 Then
+            If oReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Call Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return oReadyState
             End If
@@ -383,13 +383,13 @@ Friend Class AU3x8612
             ' On the normal path, files left open in the working and source folders are closed
             ' only after the user settings have been restored.
             oReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
-            If oReadyState.ReadyState <> 1 Then
+            If oReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Call Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return oReadyState
             End If
 
             oReadyState = My.Component.TestComplete.FinalTasks(Resources)
-            If oReadyState.ReadyState <> 1 Then
+            If oReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Call Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return oReadyState
             End If

@@ -239,21 +239,21 @@ Friend Class AU3x8709
             ' The following checks compare against the literal 1 rather than
             ' EnuReadyState.Ok, so a step counts as passed only when its state value equals
             ' 1.
-            If _ReturnValue.ReadyState <> 1 Then
+            If _ReturnValue.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return _ReturnValue
             End If
 
             'Test si le document est actif
             _ReturnValue = TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.My.Component.PreTest.IsDocumentActive(Resources, document)
-            If _ReturnValue.ReadyState <> 1 Then
+            If _ReturnValue.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return _ReturnValue
             End If
 
             'Test de la vue courante du document
             _ReturnValue = TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.My.Component.PreTest.ViewIncorrect(Resources)
-            If _ReturnValue.ReadyState <> 1 Then
+            If _ReturnValue.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return _ReturnValue
             End If
@@ -262,14 +262,14 @@ Friend Class AU3x8709
             _ReturnValue = TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.My.Component.PreTest.BookmarkExists(Resources, document, New String() {"e01"})
             ' The bookmark "e01" must exist in the document. The array lets the same call check
             ' several names.
-            If _ReturnValue.ReadyState <> 1 Then
+            If _ReturnValue.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return _ReturnValue
             End If
 
             'Test le document
             _ReturnValue = TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.My.Component.PreTest.isMergedDocument(Resources, document)
-            If _ReturnValue.ReadyState <> 1 Then
+            If _ReturnValue.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return _ReturnValue
             End If

@@ -62,7 +62,7 @@ Friend Class AU3x8807
             Dim objReadyState As ReadyState = My.Component.PreInit.IsValidApplication(Resources)
             ' Any state other than 1 is handed back unchanged. Emptying the folder and saving the
             ' user parameters are then skipped.
-            If objReadyState.ReadyState <> 1 Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return objReadyState
             End If
@@ -170,7 +170,7 @@ Friend Class AU3x8807
             ' When this returns early, the application is not activated and the document is not
             ' fetched. The later checks also run only if each earlier one returned 1.
             objReadyState = My.Component.PreTest.CommonTasks(Resources)
-            If objReadyState.ReadyState <> 1 Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return objReadyState
             End If
@@ -180,28 +180,28 @@ Friend Class AU3x8807
 
             'Récupére et active le document de travail
             objReadyState = My.Component.PreTest.GetDocument(Resources, Me.document, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If objReadyState.ReadyState <> 1 Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return objReadyState
             End If
 
             'Activation ActiveDoc
             objReadyState = My.Component.PreTest.IsDocumentActive(Resources, Me.document)
-            If objReadyState.ReadyState <> 1 Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return objReadyState
             End If
 
             'Vérifie si la vue actuelle est correcte
             objReadyState = My.Component.PreTest.ViewIncorrect(Resources)
-            If objReadyState.ReadyState <> 1 Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return objReadyState
             End If
 
             'On verifie si les signets , necessaire au test sont toujour presents dans le document 
             objReadyState = My.Component.PreTest.BookmarkExists(Resources, Me.document, New String() {"e01", "t01"})
-            If objReadyState.ReadyState <> 1 Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return objReadyState
             End If
@@ -275,14 +275,14 @@ Friend Class AU3x8807
             'On vérifie si et seulement s'il n'existe aucune instance non désiré de WinWord lancé
             Dim objReadyState As ReadyState
             objReadyState = My.Component.TestComplete.CommonTasks(Resources)
-            If objReadyState.ReadyState <> 1 Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' Only RSReadyOnError triggers the forced closing. Any other state is returned as
                 ' it is, and none of the restore steps below run in this branch.
                 If objReadyState.ReadyState = ReadyState.enuReadyState.None Then
                     'S'il existe des instances non desiré , Closse Tout les fichiers dans tout les repetoires de l'UA
                     objReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFolder(Resources), Resources)
-                    If objReadyState.ReadyState <> 1 Then
+                    If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return objReadyState
                     End If
@@ -300,7 +300,7 @@ Friend Class AU3x8807
 
             'Fermeture des autres fichiers ouverts lors de l'UA
             objReadyState = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If objReadyState.ReadyState <> 1 Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return objReadyState
             End If
@@ -310,14 +310,14 @@ Friend Class AU3x8807
 
             'Ferme les Instance Winword qui sont Lancé par l'UA dans le cas ou elle ne serais pas correctement fermé
             objReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFolder(Resources), Resources)
-            If objReadyState.ReadyState <> 1 Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return objReadyState
             End If
 
             'Réinitialisation des données dans le document
             objReadyState = My.Component.TestComplete.FinalTasks(Resources)
-            If objReadyState.ReadyState <> 1 Then
+            If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return objReadyState
             End If

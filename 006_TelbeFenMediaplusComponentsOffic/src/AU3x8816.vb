@@ -77,7 +77,7 @@ Friend Class AU3x8816
             Dim state As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.PreInit.IsValidApplication(Me.Resources)
             ' Any state other than 1 is returned as is. In that case the folder is not emptied
             ' and userParameters stays Nothing, although Init and TestComplete later read it.
-            If state.ReadyState <> 1 Then
+            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Trace appel de la fonction
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return state
@@ -315,13 +315,13 @@ Friend Class AU3x8816
             ' Any state other than 1 ends TestComplete. Only state 0 first closes the files in
             ' the working and Jalralor folders, and a failed close replaces the returned
             ' state.
-            If state.ReadyState <> 1 Then
-                If state.ReadyState = 0 Then
+            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If state.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     'Fermer les documents 
                     Dim closeState As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Me.Resources), Paths(Me.Resources, False), Me.Resources)
                     ' The close result is returned only when it is not 1. Otherwise the
                     ' original state from CommonTasks is returned below.
-                    If closeState.ReadyState <> 1 Then
+                    If closeState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         'Trace appel de la fonction
                         TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                         Return closeState
@@ -343,7 +343,7 @@ Friend Class AU3x8816
             ' Document parameters were already restored before the working file was saved and
             ' closed. If closing the other files fails here, RestoreUserParameters is not
             ' reached on this path.
-            If state.ReadyState <> 1 Then
+            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Trace appel de la fonction
                 TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return state
@@ -356,7 +356,7 @@ Friend Class AU3x8816
             state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Me.Resources), Paths(Me.Resources, False), Me.Resources)
             ' Each closing stage stops the sequence on any state other than 1. Later stages
             ' then do not run.
-            If state.ReadyState <> 1 Then
+            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Trace appel de la fonction
                 TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return state
@@ -364,7 +364,7 @@ Friend Class AU3x8816
 
             'Action de clotûre 
             state = My.Component.TestComplete.FinalTasks(Me.Resources)
-            If state.ReadyState <> 1 Then
+            If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Trace appel de la fonction
                 TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return state

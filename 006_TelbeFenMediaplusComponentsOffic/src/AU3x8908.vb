@@ -73,7 +73,7 @@ Friend Class AU3x8908
             ' Any ReadyState other than 1 is handed back at once, before the folder is emptied or
             ' settings are saved.
             rReadyState = My.Component.PreInit.IsValidApplication(Resources)
-            If rReadyState.ReadyState <> 1 Then
+            If rReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return rReadyState
             End If
@@ -168,7 +168,7 @@ Friend Class AU3x8908
             ' Each check returns its own ReadyState as soon as it is not 1. Later checks run only
             ' after earlier ones pass.
             rReadyState = My.Component.PreTest.CommonTasks(Resources, False)
-            If rReadyState.ReadyState <> 1 Then
+            If rReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return rReadyState
             End If
@@ -179,27 +179,27 @@ Friend Class AU3x8908
             ' Receives document and the working file path built from the same destination name
             ' used in Init.
             rReadyState = My.Component.PreTest.GetDocument(Resources, document, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If rReadyState.ReadyState <> 1 Then
+            If rReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return rReadyState
             End If
 
             rReadyState = My.Component.PreTest.IsDocumentActive(Resources, document)
-            If rReadyState.ReadyState <> 1 Then
+            If rReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return rReadyState
             End If
 
             ' controle que la vue est protégée sinon on track
             rReadyState = My.Component.PreTest.ViewIncorrect(Resources)
-            If rReadyState.ReadyState <> 1 Then
+            If rReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return rReadyState
             End If
 
             ' The learner's document must still contain the bookmark e01.
             rReadyState = My.Component.PreTest.BookmarkExists(Resources, document, New String() {"e01"})
-            If rReadyState.ReadyState <> 1 Then
+            If rReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return rReadyState
             End If
@@ -261,13 +261,13 @@ Friend Class AU3x8908
         Try
             Dim rReadyState As Client.Plugin.Base.AssignedUnit.ReadyState
             rReadyState = My.Component.TestComplete.CommonTasks(Resources, False)
-            If rReadyState.ReadyState <> 1 Then
+            If rReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only state 0 closes the files in the working and resource folders before
                 ' returning. Other non-1 states return as they are.
-                If rReadyState.ReadyState = 0 Then
+                If rReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim rCloseReadyState As Client.Plugin.Base.AssignedUnit.ReadyState
                     rCloseReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
-                    If rCloseReadyState.ReadyState <> 1 Then
+                    If rCloseReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                         Return rCloseReadyState
                     End If
@@ -282,7 +282,7 @@ Friend Class AU3x8908
             My.Component.TestComplete.CloseWorkingFile(Resources, 1)
 
             rReadyState = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If rReadyState.ReadyState <> 1 Then
+            If rReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return rReadyState
             End If
@@ -291,13 +291,13 @@ Friend Class AU3x8908
             ' the folders are cleared.
             My.Component.TestComplete.RestoreUserParameters(userParameters)
             rReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
-            If rReadyState.ReadyState <> 1 Then
+            If rReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return rReadyState
             End If
 
             rReadyState = My.Component.TestComplete.FinalTasks(Resources)
-            If rReadyState.ReadyState <> 1 Then
+            If rReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return rReadyState
             End If

@@ -399,11 +399,11 @@ Friend Class _AUModel
             If State.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' The files are closed only for state 0. Any close result other than 1 is
                 ' returned in place of State.
-                If State.ReadyState = 0 Then
+                If State.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     ' The test is not OK, close the files and don't send a result
                     Dim CloseState As ReadyState
                     CloseState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
-                    If CloseState.ReadyState <> 1 Then
+                    If CloseState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         '' Log
                         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                         Return CloseState
@@ -435,7 +435,7 @@ Friend Class _AUModel
             ' This final sweep of the working folder and the folder emptied in PreInit decides
             ' the result. Any value other than 1 is returned instead of the base result.
             State = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
-            If State.ReadyState <> 1 Then
+            If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 '' Log
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Return State

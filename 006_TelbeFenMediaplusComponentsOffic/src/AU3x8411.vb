@@ -94,12 +94,12 @@ Friend Class AU3x8411
         TraceHelp.DebutTrace(Me.GetType.ToString, "PreInit")
         Try
             'Tache PreInit 
-            Dim shpState As AssignedUnit.ReadyState = My.Component.PreInit.IsValidApplication(Resources)
+            Dim state As AssignedUnit.ReadyState = My.Component.PreInit.IsValidApplication(Resources)
             ' An early return here skips emptying the folder and saving user parameters, so
             ' nothing is deleted or recorded for a rejected application.
-            If shpState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
-                Return shpState
+                Return state
             End If
 
             ' Emptied before Init copies files, so no leftovers from an earlier run stay
@@ -141,29 +141,29 @@ Friend Class AU3x8411
     Public Overrides Function Init() As AssignedUnit.ReadyState
         TraceHelp.DebutTrace(Me.GetType.ToString, "Init")
         ' Declared outside the Try so that the Finally block can clear them.
-        Dim shpFileInfos As FileInfos
-        Dim shpFileInfos2 As FileInfos
+        Dim fileToCopy As FileInfos
+        Dim fileToCopy2 As FileInfos
         Try
             'Copie les fichiers de l'AU dans le répertoire de travail
-            Dim shpFolderInfos As New FolderInfos With {
+            Dim folderToCopy As New FolderInfos With {
                                                 .SourceFolder = Me.Paths.SourceFilePath,
                                                 .DestinationFolder = Me.Paths.WorkingFolder(Resources)}
-            shpFileInfos = New FileInfos( _
+            fileToCopy = New FileInfos( _
                                                 Resources.GetStringValue("File_SourceName_2"), _
                                                 Resources.GetStringValue("File_DestinationName_2"))
-            shpFolderInfos.FileInfosList.Add(shpFileInfos)
-            FileSystem.FileCopy(shpFolderInfos)
+            folderToCopy.FileInfosList.Add(fileToCopy)
+            FileSystem.FileCopy(folderToCopy)
 
             ' A new FolderInfos is built so the first file is not copied a second time into
             ' the Coremedia folder.
-            shpFolderInfos = New FolderInfos With {
+            folderToCopy = New FolderInfos With {
                                                 .SourceFolder = Me.Paths.SourceFilePath,
                                                 .DestinationFolder = Me.Paths.SourceFolder(Resources, False)}
-            shpFileInfos2 = New FileInfos( _
+            fileToCopy2 = New FileInfos( _
                                                 Resources.GetStringValue("File_SourceName_1"), _
                                                 Resources.GetStringValue("File_DestinationName_1"))
-            shpFolderInfos.FileInfosList.Add(shpFileInfos2)
-            FileSystem.FileCopy(shpFolderInfos)
+            folderToCopy.FileInfosList.Add(fileToCopy2)
+            FileSystem.FileCopy(folderToCopy)
 
 
             'Ajout de l'instrumentation : Forcer la vue Web
@@ -195,8 +195,8 @@ Friend Class AU3x8411
             Throw exc
         Finally
             ' Runs whether the copies succeed or throw.
-            shpFileInfos = Nothing
-            shpFileInfos2 = Nothing
+            fileToCopy = Nothing
+            fileToCopy2 = Nothing
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "Init")
         Return MyBase.Init()
@@ -233,11 +233,11 @@ Friend Class AU3x8411
         TraceHelp.DebutTrace(Me.GetType.ToString, "PreTest")
         Try
             'Tache CommonTasks PreTest
-            Dim shpState As AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks(Resources, False)
+            Dim state As AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks(Resources, False)
             ' ReadyToInit is the value meaning "continue" in every phase, including this one.
-            If shpState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
-                Return shpState
+                Return state
             End If
 
             ' Runs only when the common tasks allowed the phase to continue.
@@ -267,28 +267,28 @@ Friend Class AU3x8411
         TraceHelp.DebutTrace(Me.GetType.ToString, "TestComplete")
         Try
             'Tache CommonTasks du TestComplete
-            Dim shpState As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Resources, False)
+            Dim state As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Resources, False)
 
-            If shpState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' In the Init state, files in the working and Coremedia folders are closed
                 ' before returning. If that close fails, its state is returned instead of
-                ' shpState. Any other non-ready state is returned without closing anything.
-                If shpState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
+                ' state. Any other non-ready state is returned without closing anything.
+                If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
 
-                    Dim shpCloseState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders( _
+                    Dim closeState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders( _
                         Me.Paths.WorkingFolder(Resources), _
                         Me.Paths.SourceFolder(Resources, False), _
                         Resources _
                     )
 
-                    If shpCloseState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                    If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-                        Return shpCloseState
+                        Return closeState
                     End If
                 End If
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-                Return shpState
+                Return state
             End If
 
 
@@ -304,12 +304,12 @@ Friend Class AU3x8411
             ' Order matters from here. Document settings are restored while the application is
             ' still open. Then working, new and other files are closed, user parameters are
             ' restored, and the application quits.
-            shpState = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If shpState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+            state = My.Component.TestComplete.CloseOtherFiles(Resources)
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 ' Returning here leaves the user parameters unrestored and the application
                 ' running.
-                Return shpState
+                Return state
             End If
 
             'Restaure les paramètres utilisateurs sur lequel on a travaillé
@@ -320,23 +320,23 @@ Friend Class AU3x8411
 
             ' A second pass over both folders after quitting. It uses the same call as the
             ' Init-state branch above.
-            shpState = My.Component.TestComplete.CloseAllFilesInJalralorFolders( _
+            state = My.Component.TestComplete.CloseAllFilesInJalralorFolders( _
                 Me.Paths.WorkingFolder(Resources), _
                 Me.Paths.SourceFolder(Resources, False), _
                 Resources _
             )
 
-            If shpState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-                Return shpState
+                Return state
             End If
 
             'Tache finale pour l'état d'initialisation TESTCOMPLETE
-            shpState = My.Component.TestComplete.FinalTasks(Resources)
+            state = My.Component.TestComplete.FinalTasks(Resources)
             ' Final tasks run only when every earlier step returned ReadyToInit.
-            If shpState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+            If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-                Return shpState
+                Return state
             End If
 
         Catch ex As WindowsApplicationException

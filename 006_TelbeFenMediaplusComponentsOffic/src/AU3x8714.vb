@@ -82,10 +82,10 @@ Friend Class AU3x8714
 		Try
 			' An invalid application returns before the working folder is emptied or any user
 			' setting is saved.
-			Dim column4ReadyState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.PreInit.IsValidApplication(Resources)
-			If Not (column4ReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
+			Dim myReadyState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.PreInit.IsValidApplication(Resources)
+			If Not (myReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 				Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
-				Return column4ReadyState
+				Return myReadyState
 			End If
 			' Delete files from the precedent execution
 			' Effacer les fichiers créés lors de l'exécution précédente
@@ -127,19 +127,19 @@ Friend Class AU3x8714
 	''' <remarks></remarks>
 	Public Overrides Function Init() As Client.Plugin.Base.AssignedUnit.ReadyState
 		TraceHelp.DebutTrace(Me.GetType.ToString, "Init")
-		Dim column4FileInfos As Client.Plugin.Base.Component.FileInfos
+		Dim fileToCopy As Client.Plugin.Base.Component.FileInfos
 		Try
 			' Create a FolderInfos instance that specifies the origine and the destination file
-			Dim column4FolderInfos As New Client.Plugin.Base.Component.FolderInfos With {.SourceFolder = Paths.SourceFilePath, .DestinationFolder = Paths.WorkingFolder(Resources)}
+			Dim folderToCopy As New Client.Plugin.Base.Component.FolderInfos With {.SourceFolder = Paths.SourceFilePath, .DestinationFolder = Paths.WorkingFolder(Resources)}
 			' File 1 is the main document opened below; file 2 is the data source that
 			' InitComplete attaches to it.
-			column4FileInfos = New Client.Plugin.Base.Component.FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
-			column4FolderInfos.FileInfosList.Add(column4FileInfos)
-			column4FileInfos = New Client.Plugin.Base.Component.FileInfos(Resources.GetStringValue("File_SourceName_2"), Resources.GetStringValue("File_DestinationName_2"))
-			column4FolderInfos.FileInfosList.Add(column4FileInfos)
+			fileToCopy = New Client.Plugin.Base.Component.FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
+			folderToCopy.FileInfosList.Add(fileToCopy)
+			fileToCopy = New Client.Plugin.Base.Component.FileInfos(Resources.GetStringValue("File_SourceName_2"), Resources.GetStringValue("File_DestinationName_2"))
+			folderToCopy.FileInfosList.Add(fileToCopy)
 			' Copy the resources on the working folder
 			' Copier les fichiers source dans le working folder
-			Client.Plugin.Base.Component.FileSystem.FileCopy(column4FolderInfos)
+			Client.Plugin.Base.Component.FileSystem.FileCopy(folderToCopy)
 			document = My.Component.ApplicationManager.Application.Documents.Open(Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")))
 			document.Activate()
 
@@ -165,7 +165,7 @@ Friend Class AU3x8714
 			TraceHelp.FinTrace(Me.GetType.ToString, "Init")
 			Throw AppException
 		Finally
-			column4FileInfos = Nothing
+			fileToCopy = Nothing
 		End Try
 
 		TraceHelp.FinTrace(Me.GetType.ToString, "Init")
@@ -237,48 +237,48 @@ Friend Class AU3x8714
 		TraceHelp.DebutTrace(Me.GetType.ToString, "PreTest")
 		Try
 
-			Dim column4ReadyState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks(Resources, False)
-			If column4ReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+			Dim myReadyState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks(Resources, False)
+			If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
-				Return column4ReadyState
+				Return myReadyState
 			End If
 			My.Component.ApplicationManager.Activate()
-			column4ReadyState = My.Component.PreTest.GetDocument(Resources, document, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
+			myReadyState = My.Component.PreTest.GetDocument(Resources, document, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
 
-			If column4ReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+			If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
-				Return column4ReadyState
+				Return myReadyState
 			End If
-			column4ReadyState = My.Component.PreTest.IsDocumentActive(Resources, document)
-			If column4ReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+			myReadyState = My.Component.PreTest.IsDocumentActive(Resources, document)
+			If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
-				Return column4ReadyState
+				Return myReadyState
 			End If
-			column4ReadyState = My.Component.PreTest.ViewIncorrect(Resources)
+			myReadyState = My.Component.PreTest.ViewIncorrect(Resources)
 
-			If column4ReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+			If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
-				Return column4ReadyState
+				Return myReadyState
 
 			End If
-			column4ReadyState = My.Component.PreTest.BookmarkExists(Resources, document, {"e01"})
+			myReadyState = My.Component.PreTest.BookmarkExists(Resources, document, {"e01"})
 
-			If column4ReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+			If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
-				Return column4ReadyState
+				Return myReadyState
 			End If
-			column4ReadyState = My.Component.PreTest.isMergedDocument(Resources, document)
-			If column4ReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+			myReadyState = My.Component.PreTest.isMergedDocument(Resources, document)
+			If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
-				Return column4ReadyState
+				Return myReadyState
 			End If
 			' The table structure is checked last. It runs only once the document is found and
 			' active, the view is correct, bookmark e01 exists and the merged-document check
 			' passes. The first non-OK state is returned to the page.
-			column4ReadyState = TestTables(document)
-			If column4ReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+			myReadyState = TestTables(document)
+			If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
-				Return column4ReadyState
+				Return myReadyState
 			End If
 
 		Catch ex As WindowsApplicationException
@@ -471,10 +471,10 @@ Friend Class AU3x8714
 		TraceHelp.DebutTrace(Me.GetType.ToString, "TestComplete")
 
 		Try
-			Dim column4ReadyState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Resources, False)
+			Dim myReadyState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Resources, False)
 
-			If column4ReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
-				If column4ReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
+			If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+				If myReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
 					' On NotOK, the files left open in the working folders are still closed
 					' before the state is returned; other non-OK states return at once.
 					Dim readyState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
@@ -484,7 +484,7 @@ Friend Class AU3x8714
 					End If
 				End If
 				TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-				Return column4ReadyState
+				Return myReadyState
 			End If
 
 			' Pairs with SaveParamDocument in Init, using the same parameters saved in
@@ -493,10 +493,10 @@ Friend Class AU3x8714
 			My.Component.TestComplete.CloseNewFiles()
 
 			My.Component.TestComplete.CloseWorkingFile(Resources, 1)
-			column4ReadyState = My.Component.TestComplete.CloseOtherFiles(Resources)
-			If column4ReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+			myReadyState = My.Component.TestComplete.CloseOtherFiles(Resources)
+			If myReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-				Return column4ReadyState
+				Return myReadyState
 			End If
 			' Restore the user parameters
 			' Remettre les options de la fenêtre d'application Word comme dans son état initial (avant l'exécution de l'exercice de l'utilisateur)

@@ -257,7 +257,7 @@ Partial Friend Class AU3x8503
                 ' "#1" in the resource text is replaced by the row count actually found.
                 result.Message = Me.Resources.GetStringValue("Html_Response_SRF").Replace("#1", Me.document.Tables.Item(1).Range.Rows.Count.ToString)
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(1)
+                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'We test the first cell
@@ -272,7 +272,7 @@ Partial Friend Class AU3x8503
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(1)
+                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'We test the second cell
@@ -285,7 +285,7 @@ Partial Friend Class AU3x8503
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(1)
+                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'We test the third column
@@ -298,14 +298,14 @@ Partial Friend Class AU3x8503
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_D")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
-                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(1)
+                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             If Not IsInsertionOK(Me.document) Then
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_E")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_E")
-                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(1)
+                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             result.Score = 100
@@ -329,7 +329,7 @@ Partial Friend Class AU3x8503
 
         TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
 
-        Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(1)
+        Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -431,14 +431,14 @@ Partial Friend Class AU3x8503
             'We test if there is only one table
             If document.Tables.Count <> 1 Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "isTableOK503", "ShowDialogAndStartAgain")
-                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(2, returnContent)
+                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, returnContent)
             End If
 
             'We test if the table is the according to the Quality Book
             If document.Tables.Item(1).Columns.Count <> 4 Or _
                     document.Tables.Item(1).Range.Cells.Count <> document.Tables.Item(1).Columns.Count * document.Tables.Item(1).Rows.Count Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "isTableOK503", "ShowDialogAndStartAgain")
-                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(2, returnContent)
+                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, returnContent)
             End If
 
             Try
@@ -454,11 +454,11 @@ Partial Friend Class AU3x8503
 
             Catch ex As Exception
                 TraceHelp.FinTrace(Me.GetType.ToString, "isTableOK503", "ShowDialogAndStartAgain")
-                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(2, returnContent)
+                Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, returnContent)
             End Try
 
             TraceHelp.FinTrace(Me.GetType.ToString, "isTableOK503", "Ok")
-            Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(1)
+            Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
         Catch cwe As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "isTableOK503")

@@ -368,7 +368,7 @@ Friend Class AU3x6701
                 End If
 
                 'S'il y a une insertion automatique, il faut vérifier qu'elle est au format texte ou texte avec mise en page. Sinon => Erreur !
-                If (bbEntry.InsertOptions <> 0) Or (bbEntry.Value.ToLower = (Me.Resources.GetStringValue("Var_AutoTextName").ToLower & Convert.ToChar(13))) Then
+                If (bbEntry.InsertOptions <> Microsoft.Office.Interop.Word.WdDocPartInsertOptions.wdInsertContent) Or (bbEntry.Value.ToLower = (Me.Resources.GetStringValue("Var_AutoTextName").ToLower & Convert.ToChar(13))) Then
                     document.Close(False)
                     result.Score = 0
                     result.Message = Me.Resources.GetStringValue("Html_Response_B")

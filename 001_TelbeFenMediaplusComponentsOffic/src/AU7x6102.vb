@@ -3,7 +3,7 @@ Imports OutlookInterop = Microsoft.Office.Interop.Outlook
 Imports TelbeFen.Mediaplus.Components.Office.V2013.Outlook.AssignedUnits.Tools
 
 '-------------------------------------------------------------------------
-' File name  	: Au7x6102.vb
+' File name  	: AU7x6102.vb
 ' Description 	: 
 ' Created     	: 2016 
 ' Revision    	: 

@@ -288,26 +288,26 @@ Friend Class AU7x6107
     ''' one gives C, a wrong name gives B, otherwise the learner passes.
     ''' </summary>
     Public Overrides Function Test(ByRef result As TelbeFen.Mediaplus.Client.Plugin.Interfaces.AssignedUnit.Result) As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
-        Dim mon As OutlookInterop.MailItem = Nothing
+        Dim msgMail As OutlookInterop.MailItem = Nothing
         TraceHelp.DebutTrace(Me.GetType().ToString(), "Test")
         result = New TelbeFen.Mediaplus.Client.Plugin.Interfaces.AssignedUnit.Result
         Try
             'Récupérer le mail qui était en cours d'édition
-            mon = common.getObjectTaggedFromInspector("JALRALOR", OutlookInterop.OlItemType.olMailItem)
+            msgMail = common.getObjectTaggedFromInspector("JALRALOR", OutlookInterop.OlItemType.olMailItem)
             'Vérification du nombre de pièces jointes du mail
-            If mon.Attachments.Count = 0 Then
+            If msgMail.Attachments.Count = 0 Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
                 Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             'Vérification du nombre total de pièces jointes
-            If mon.Attachments.Count > 1 Then
+            If msgMail.Attachments.Count > 1 Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
                 Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             'Vérification du PJ Tag NIS dans le mail
-            If mon.Attachments.Item(1).FileName.ToLower <> My.Component.Resources.AuResources.GetStringValue("File_DestinationName_1").ToLower Then
+            If msgMail.Attachments.Item(1).FileName.ToLower <> My.Component.Resources.AuResources.GetStringValue("File_DestinationName_1").ToLower Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
@@ -324,7 +324,7 @@ Friend Class AU7x6107
             TraceHelp.FinTrace(Me.GetType().ToString(), "Test")
             Throw newEx
         Finally
-            mon = Nothing
+            msgMail = Nothing
         End Try
         TraceHelp.FinTrace(Me.GetType().ToString(), "Test")
         Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
@@ -336,7 +336,7 @@ Friend Class AU7x6107
 
     Public Overrides Function TestComplete() As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
         Dim myObject As OutlookInterop.MAPIFolder = Nothing
-        Dim mon As OutlookInterop.MailItem = Nothing
+        Dim msgMail As OutlookInterop.MailItem = Nothing
         TraceHelp.DebutTrace(Me.GetType().ToString(), "TestComplete")
         Try
             Dim result As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks
@@ -351,21 +351,21 @@ Friend Class AU7x6107
             'paramétre Outlook
             My.Component.TestComplete.RestoreParamUser(userParameters)
             'Get Office Component Object
-            mon = common.getObjectTaggedFromInspector("JALRALOR", OutlookInterop.OlItemType.olMailItem)
+            msgMail = common.getObjectTaggedFromInspector("JALRALOR", OutlookInterop.OlItemType.olMailItem)
 
             'fermer le mail
-            If Not mon Is Nothing Then
+            If Not msgMail Is Nothing Then
                 ' The draft is closed with its changes discarded, so no save prompt appears
                 ' and the learner's edits are not kept.
-                mon.Close(OutlookInterop.OlInspectorClose.olDiscard)
+                msgMail.Close(OutlookInterop.OlInspectorClose.olDiscard)
             End If
 
             ' The draft saved in InitComplete remains in Drafts whether or not it was open. It
             ' is looked up again by EntryID in that store so it can be deleted.
-            mon = common.getItemFromId(entryId, ApplicationManager.Application.GetNamespace("MAPI").GetDefaultFolder(OutlookInterop.OlDefaultFolders.olFolderDrafts).StoreID)
+            msgMail = common.getItemFromId(entryId, ApplicationManager.Application.GetNamespace("MAPI").GetDefaultFolder(OutlookInterop.OlDefaultFolders.olFolderDrafts).StoreID)
 
             'Supprimer les Items d'Outlook créés par l'AU
-            jalralorManager.deleteCompleteItem(mon, "JALRALORMail107")
+            jalralorManager.deleteCompleteItem(msgMail, "JALRALORMail107")
 
             ' The practice files are closed before FinalTasks, whose comment says it deletes
             ' files. If either close does not pass, the registry restore and FinalTasks below

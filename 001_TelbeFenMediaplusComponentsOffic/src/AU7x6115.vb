@@ -474,7 +474,7 @@ Friend Class AU7x6115
                 ' match; the street matches and postal code plus city, joined by one space, equal
                 ' the expected pair; or the city field holds that joined pair.
                 Dim zipcode As Integer
-                Dim isten As Integer
+                Dim joinedZipcodeCity As Integer
                 '-----Extrait le code postal sans la ville
                 If item.BusinessAddressPostalCode IsNot Nothing AndAlso (item.BusinessAddressStreet.ToLower = My.Component.Resources.AuResources.GetStringValue("contact-9_property_address").ToLower And _
                     item.BusinessAddressCity.ToLower = My.Component.Resources.AuResources.GetStringValue("contact-9_property_city").ToLower And _
@@ -488,17 +488,17 @@ Friend Class AU7x6115
                 ' fields is free as long as the concatenation matches.
                 If item.BusinessAddressPostalCode IsNot Nothing AndAlso (item.BusinessAddressStreet.ToLower = My.Component.Resources.AuResources.GetStringValue("contact-9_property_address").ToLower And _
                     item.BusinessAddressPostalCode.ToLower + " " + item.BusinessAddressCity.ToLower = My.Component.Resources.AuResources.GetStringValue("contact-9_property_zipcode").ToLower + " " + My.Component.Resources.AuResources.GetStringValue("contact-9_property_city").ToLower) Then
-                    isten = 1
+                    joinedZipcodeCity = 1
                 Else
-                    isten = 0
+                    joinedZipcodeCity = 0
                 End If
 
-                ' zipcode and isten are 0/1 flags joined to a Boolean with Or. A nonzero result
+                ' zipcode and joinedZipcodeCity are 0/1 flags joined to a Boolean with Or. A nonzero result
                 ' counts as True. The third alternative accepts the whole "postal code, space,
                 ' city" text typed into the city field, but only when the postal code is empty.
                 ' For example, with expected values 12345 and Town, a city field of "12345 Town"
                 ' and no postal code passes.
-                If (zipcode Or isten Or (item.BusinessAddressStreet.ToLower = My.Component.Resources.AuResources.GetStringValue("contact-9_property_address").ToLower And _
+                If (zipcode Or joinedZipcodeCity Or (item.BusinessAddressStreet.ToLower = My.Component.Resources.AuResources.GetStringValue("contact-9_property_address").ToLower And _
                     item.BusinessAddressCity.ToLower = My.Component.Resources.AuResources.GetStringValue("contact-9_property_zipcode").ToLower + " " + My.Component.Resources.AuResources.GetStringValue("contact-9_property_city").ToLower) And _
                     (String.IsNullOrEmpty(item.BusinessAddressPostalCode))) Then
                     TraceHelp.FinTrace(Me.GetType.ToString, "findContact")

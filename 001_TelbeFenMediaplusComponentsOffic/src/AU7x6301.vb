@@ -504,7 +504,7 @@ Friend Class AU7x6301
         Dim listAppointments As New List(Of Microsoft.Office.Interop.Outlook.AppointmentItem)
         Dim currentInspector As Microsoft.Office.Interop.Outlook.Inspector = Nothing
         Dim appointment As Microsoft.Office.Interop.Outlook.AppointmentItem = Nothing
-        Dim objfold1 As Microsoft.Office.Interop.Outlook.MAPIFolder = Nothing
+        Dim calendarFolder As Microsoft.Office.Interop.Outlook.MAPIFolder = Nothing
         ' openedAppointments is replaced on every call. It only ever holds what the latest
         ' inspector pass found.
         openedAppointments = New List(Of Microsoft.Office.Interop.Outlook.AppointmentItem)
@@ -537,12 +537,12 @@ Friend Class AU7x6301
             Next
 
             'on verifie chaque element se trouvant dans le calendrier 
-            objfold1 = My.Component.ApplicationManager.Application.GetNamespace("MAPI").GetDefaultFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderCalendar)
+            calendarFolder = My.Component.ApplicationManager.Application.GetNamespace("MAPI").GetDefaultFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderCalendar)
 
             ' The loop variable is typed AppointmentItem, so an item of another kind in the
             ' calendar raises an exception. That exception is wrapped below as
             ' GetListOfNewAppointment_Error.
-            For Each appointment In objfold1.Items
+            For Each appointment In calendarFolder.Items
                 ' Needed by equalItem for the Exists test below. After this method returns,
                 ' the field is left pointing at the last calendar item visited.
                 currentAppointment = appointment
@@ -572,7 +572,7 @@ Friend Class AU7x6301
             Throw AppEx
         Finally
             'libération de la mémoire 
-            objfold1 = Nothing
+            calendarFolder = Nothing
             appointment = Nothing
             currentInspector = Nothing
         End Try

@@ -546,8 +546,8 @@ Partial Friend Class AU7x6407
     ''' names of "contact-9" and "contact-15".
     ''' </summary>
     Private Function hasCorrectContacts(ByVal calendarGroup As NavigationGroup) As Boolean
-        Dim has_69_contact As Boolean = False
-        Dim has_17_contact As Boolean = False
+        Dim hasContact9 As Boolean = False
+        Dim hasContact15 As Boolean = False
         '*******************************************************************************
         'Ecriture de la trace de début de la fonction
         '*******************************************************************************
@@ -570,16 +570,16 @@ Partial Friend Class AU7x6407
                 ' Names are compared in lower case, so a difference in letter case alone does
                 ' not fail the check. The expected name is resolved again for each folder.
                 If (folder.DisplayName.ToLower = jalralorManager.getUserContactResolveName("contact-9").ToLower) Then
-                    has_69_contact = True
+                    hasContact9 = True
                 End If
                 If (folder.DisplayName.ToLower = jalralorManager.getUserContactResolveName("contact-15").ToLower) Then
-                    has_17_contact = True
+                    hasContact15 = True
                 End If
             Next
 
             ' Both flags must be set. Two folders with the same matching name pass the count
             ' check but leave one flag False, so the result is False.
-            If Not [has_69_contact] Or Not [has_17_contact] Then
+            If Not [hasContact9] Or Not [hasContact15] Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "hasCorrectContacts")
                 Return False
             End If

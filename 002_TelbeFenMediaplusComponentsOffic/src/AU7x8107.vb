@@ -287,14 +287,14 @@ Friend Class AU7x8107
             End If
             ' List.Find returns IntPtr.Zero when no handle matches, and the checks below rely
             ' on that.
-            Dim brhandle = [handles].Find(AddressOf findBravo)
-            Dim bphandle = [handles].Find(AddressOf findOther)
+            Dim handleOfBravo = [handles].Find(AddressOf findBravo)
+            Dim handleOfOther = [handles].Find(AddressOf findOther)
             ' A score of 0 is given only when the second box is open and the first is not. If
-            ' both boxes are open, brhandle is set, so the first box wins and the score is
+            ' both boxes are open, handleOfBravo is set, so the first box wins and the score is
             ' 100.
-            If (brhandle = IntPtr.Zero) And bphandle <> IntPtr.Zero Then
+            If (handleOfBravo = IntPtr.Zero) And handleOfOther <> IntPtr.Zero Then
 
-                dialogBox.setForeGroundHwnd(bphandle)
+                dialogBox.setForeGroundHwnd(handleOfOther)
 
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
@@ -302,7 +302,7 @@ Friend Class AU7x8107
             End If
 
             ' The chosen box is brought to the front before the result is returned.
-            dialogBox.setForeGroundHwnd(brhandle)
+            dialogBox.setForeGroundHwnd(handleOfBravo)
 
             result.Score = 100
             result.Message = My.Component.Resources.AuResources.HtmlWellDone

@@ -433,7 +433,7 @@ Namespace Tools
 
             Dim windowsTitle As StringBuilder = New StringBuilder(256)
             Dim checkBuxUnCheckePrintWorkingDays As IntPtr = 0
-            Dim lBHwdn As IntPtr = 0
+            Dim okButtonHwnd As IntPtr = 0
             TraceHelp.DebutTrace("DialogBox", "UncheckPrintWorkingDays")
             Try
                 Dim hwnd = GetWindow(parentHandle, enuWindowCommand.GW_CHILD)
@@ -455,7 +455,7 @@ Namespace Tools
                                 ' kept.
                                 If GetText(childHwnd).Replace("&", String.Empty).Contains("OK") Then
 
-                                    lBHwdn = childHwnd
+                                    okButtonHwnd = childHwnd
                                     Exit While
                                 End If
 
@@ -466,7 +466,7 @@ Namespace Tools
                     End If
                     hwnd = GetWindow(hwnd, enuWindowCommand.GW_HWNDNEXT)
 
-                    If checkBuxUnCheckePrintWorkingDays.ToInt32 <> 0 AndAlso lBHwdn.ToInt32 <> 0 Then
+                    If checkBuxUnCheckePrintWorkingDays.ToInt32 <> 0 AndAlso okButtonHwnd.ToInt32 <> 0 Then
                         Exit While
                     End If
                 End While
@@ -476,8 +476,8 @@ Namespace Tools
                     UnckeckOption(checkBuxUnCheckePrintWorkingDays)
 
                 End If
-                If lBHwdn.ToInt32 <> 0 Then
-                    SendMessage(lBHwdn, 245, IntPtr.Zero, IntPtr.Zero)
+                If okButtonHwnd.ToInt32 <> 0 Then
+                    SendMessage(okButtonHwnd, 245, IntPtr.Zero, IntPtr.Zero)
 
                 End If
             Catch Ex As WindowsApplicationException

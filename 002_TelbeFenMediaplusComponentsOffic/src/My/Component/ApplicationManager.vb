@@ -476,7 +476,7 @@ Namespace My.Component
                 If outlookApp IsNot Nothing Then
                     ' The main window handle is taken before the explorer calls, and that window
                     ' is brought to the foreground after AppActivate.
-                    Dim sdf As IntPtr = getProcess.MainWindowHandle
+                    Dim foregroundHwnd As IntPtr = getProcess.MainWindowHandle
                     'maximisation de l'application
 
                     outlookApp.ActiveExplorer.Display()
@@ -487,7 +487,7 @@ Namespace My.Component
 
                     ' On active à nouveau Outlook ( permet de le mettre en arrière plan )
                     AppActivate(outlookProcess.Id)
-                    dialogBoxHelper.setForeGroundHwnd(sdf)
+                    dialogBoxHelper.setForeGroundHwnd(foregroundHwnd)
 
 
                     If bActiveInspector = True Then
@@ -716,12 +716,12 @@ Namespace My.Component
                 ' Refresh is needed because Process caches MainWindowHandle after the first read.
                 getProcess.Refresh()
                 System.Threading.Thread.Sleep(100)
-                Dim sfd As IntPtr = getProcess.MainWindowHandle
+                Dim foregroundHwnd As IntPtr = getProcess.MainWindowHandle
 
                 ' Re-asserts the current foreground window first, then gives the foreground to the
                 ' Outlook main window.
                 dialogBoxHelper.setForeGroundHwnd(dialogBoxHelper.getForegroundHwnd())
-                dialogBoxHelper.setForeGroundHwnd(sfd)
+                dialogBoxHelper.setForeGroundHwnd(foregroundHwnd)
             Catch ex As Exception
                 TraceHelp.FinTrace("ApplicationManager", "ReduceAndMaximize", "error : " & ex.ToString)
             End Try

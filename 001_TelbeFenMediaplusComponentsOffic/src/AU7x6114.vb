@@ -176,7 +176,7 @@ Friend Class AU7x6114
             folderInfoSource.DestinationFolder = Paths.Workingfolder
 
             'Afficher le contenu du dossier courant
-            common.displayFolder(CType(My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Outlook.Application).ActiveExplorer.CurrentFolder)
+            common.displayFolder(My.Component.ApplicationManager.Application.ActiveExplorer.CurrentFolder)
 
             'Finalisation initialisation
             My.Component.Init.FinalTasks()
@@ -324,7 +324,7 @@ Friend Class AU7x6114
             ' reminders off, so a dialog found here has appeared since then.
             If handle.ToInt32 = 0 Then
                 result.Score = 0
-                result.Message = DirectCast(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_A")
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
                 Return New PluginBase.AssignedUnit.ReadyState(PluginBase.AssignedUnit.ReadyState.EnuReadyState.Ok)
             Else
                 'Applying the test result
@@ -506,7 +506,7 @@ Friend Class AU7x6114
         Try
 
             'Recharger les propriétés "Reminder Window"
-            handle = dialogBox.getHwndWindow(DirectCast(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_Reminder_Title"), "#32770",
+            handle = dialogBox.getHwndWindow(My.Component.Resources.AuResources.GetStringValue("Var_Reminder_Title"), "#32770",
                                                 True, 0)
 
             'Vérifier si la fenetre est ouverte
@@ -514,7 +514,7 @@ Friend Class AU7x6114
                 ' The dialog may carry either of two resource titles, so the second is tried
                 ' only when the first finds nothing. "#32770" is the standard Windows dialog
                 ' window class.
-                handle = dialogBox.getHwndWindow(DirectCast(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_Reminder_Title1"), "#32770",
+                handle = dialogBox.getHwndWindow(My.Component.Resources.AuResources.GetStringValue("Var_Reminder_Title1"), "#32770",
                                              True, 0)
             End If
 
@@ -523,7 +523,7 @@ Friend Class AU7x6114
 
                 ' A window counts only if it contains a Button with the Var_Reminder_Button
                 ' text. A dialog that matches a title but lacks that button gives zero.
-                If dialogBox.getHwndWindow(DirectCast(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_Reminder_Button"),
+                If dialogBox.getHwndWindow(My.Component.Resources.AuResources.GetStringValue("Var_Reminder_Button"),
                                            "Button", False, handle.ToInt32()) <> IntPtr.Zero Then
                     Return handle
                 Else

@@ -153,7 +153,7 @@ Friend Class AU7x6212 : Inherits AssignedUnitModel
                 ' MRU : suppression des entrées des utilisateurs
                 'Suppression de la clé modelun dans le registre
                 commonTools.deleteMruValues(commonTools.getMruRegKey(), Tools.Common.eMruType.moveFolderMRU)
-                commonTools.displayFolder(DirectCast(My.Component.ApplicationManager.Application, Outl.Application).ActiveExplorer.CurrentFolder)
+                commonTools.displayFolder(My.Component.ApplicationManager.Application.ActiveExplorer.CurrentFolder)
 
                 ' -- Final tasks -- 
                 My.Component.Init.FinalTasks()
@@ -437,7 +437,7 @@ Friend Class AU7x6212 : Inherits AssignedUnitModel
 
             ' The prepared mail is looked up in the Drafts store by the entry id saved in
             ' InitComplete.
-            oItem = DirectCast(commonTools.getItemFromId(entryId, DirectCast(My.Component.ApplicationManager.Application, Outl.Application).GetNamespace("MAPI").GetDefaultFolder(Outl.OlDefaultFolders.olFolderDrafts).StoreID), Outl.MailItem)
+            oItem = DirectCast(commonTools.getItemFromId(entryId, My.Component.ApplicationManager.Application.GetNamespace("MAPI").GetDefaultFolder(Outl.OlDefaultFolders.olFolderDrafts).StoreID), Outl.MailItem)
             jalralorManager.deleteCompleteItem(oItem, "JALRALORMail212")
 
             My.Component.TestComplete.RestoreRegistryValues(userParameters)
@@ -563,7 +563,7 @@ Friend Class AU7x6212 : Inherits AssignedUnitModel
 
         TraceHelp.DebutTrace(Me.GetType().ToString(), "getMailsOpened")
         Try
-            For Each oInspector In DirectCast(My.Component.ApplicationManager.Application, Outl.Application).Inspectors
+            For Each oInspector In My.Component.ApplicationManager.Application.Inspectors
                 If commonTools.isInspectorOpened(oInspector) Then
                     If TypeOf oInspector.CurrentItem Is Outl.MailItem Then
                         oMailItem = DirectCast(oInspector.CurrentItem, Outl.MailItem)

@@ -175,7 +175,7 @@ Friend Class AU7x6305
             dossEleves.SourceFolder = Paths.SourceFilePath
             dossEleves.DestinationFolder = Paths.Workingfolder
 
-            common.displayFolder(CType(My.Component.ApplicationManager.Application, O.Outlook.Application).ActiveExplorer().CurrentFolder)
+            common.displayFolder(My.Component.ApplicationManager.Application.ActiveExplorer().CurrentFolder)
 
             'finalisation de la initialisation (fermeture des pub-info , maximisation de la fenetre outlook, chargement des pub_info)
             My.Component.Init.FinalTasks()
@@ -227,7 +227,7 @@ Friend Class AU7x6305
             My.Component.ApplicationManager.Activate(False)
 
             'on verifie la presence de l'element dans le calendrier
-            readyState = My.Component.PreTest.hasCorrectItemInFolder("JALRALOR", CType(My.Component.ApplicationManager.Application, O.Outlook.Application).GetNamespace("MAPI").GetDefaultFolder(O.Outlook.OlDefaultFolders.olFolderCalendar), False)
+            readyState = My.Component.PreTest.hasCorrectItemInFolder("JALRALOR", My.Component.ApplicationManager.Application.GetNamespace("MAPI").GetDefaultFolder(O.Outlook.OlDefaultFolders.olFolderCalendar), False)
             If readyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return readyState
             End If
@@ -326,11 +326,11 @@ Friend Class AU7x6305
             End If
 
             'suppression du rendez vous
-            appointmentItem = CType(common.getItemFromId(entryId, CType(My.Component.ApplicationManager.Application, O.Outlook.Application).GetNamespace("MAPI").GetDefaultFolder(O.Outlook.OlDefaultFolders.olFolderDrafts).StoreID), O.Outlook.AppointmentItem)
+            appointmentItem = CType(common.getItemFromId(entryId, My.Component.ApplicationManager.Application.GetNamespace("MAPI").GetDefaultFolder(O.Outlook.OlDefaultFolders.olFolderDrafts).StoreID), O.Outlook.AppointmentItem)
             jalralorManager.deleteCompleteItem(appointmentItem, "JALRALORAppointment305")
 
             'suppression de la vue
-            jalralorManager.deleteJalralorView(CType(My.Component.ApplicationManager.Application, O.Outlook.Application).GetNamespace("MAPI").GetDefaultFolder(O.Outlook.OlDefaultFolders.olFolderCalendar))
+            jalralorManager.deleteJalralorView(My.Component.ApplicationManager.Application.GetNamespace("MAPI").GetDefaultFolder(O.Outlook.OlDefaultFolders.olFolderCalendar))
 
             ' Restauration des paramétres par defaut de l'utilisateur 
             My.Component.TestComplete.RestoreRegistryValues(userParameters)
@@ -366,21 +366,21 @@ Friend Class AU7x6305
         Try
             ' Folder paths are compared in lower case, so a difference in letter case alone
             ' does not fail the check.
-            If CType(My.Component.ApplicationManager.Application, O.Outlook.Application).ActiveExplorer.CurrentFolder.FolderPath.ToLower() <> CType(CType(My.Component.ApplicationManager.Application, O.Outlook.Application).GetNamespace("MAPI"), O.Outlook.NameSpace).GetDefaultFolder(O.Outlook.OlDefaultFolders.olFolderCalendar).FolderPath.ToLower() Then
+            If My.Component.ApplicationManager.Application.ActiveExplorer.CurrentFolder.FolderPath.ToLower() <> CType(My.Component.ApplicationManager.Application.GetNamespace("MAPI"), O.Outlook.NameSpace).GetDefaultFolder(O.Outlook.OlDefaultFolders.olFolderCalendar).FolderPath.ToLower() Then
                 Return False
             End If
             ' An empty selection counts as nothing selected.
-            If CType(My.Component.ApplicationManager.Application, O.Outlook.Application).ActiveExplorer.Selection.Count = 0 Then
+            If My.Component.ApplicationManager.Application.ActiveExplorer.Selection.Count = 0 Then
                 Return False
             End If
             ' Explorer.Selection is a COM collection indexed from 1, so the loop runs from 1
             ' to Count.
-            For i = 1 To CType(My.Component.ApplicationManager.Application, O.Outlook.Application).ActiveExplorer.Selection.Count Step 1
-                If TypeOf CType(My.Component.ApplicationManager.Application, O.Outlook.Application).ActiveExplorer.Selection(i) Is O.Outlook.AppointmentItem Then
+            For i = 1 To My.Component.ApplicationManager.Application.ActiveExplorer.Selection.Count Step 1
+                If TypeOf My.Component.ApplicationManager.Application.ActiveExplorer.Selection(i) Is O.Outlook.AppointmentItem Then
                     ' Only appointments carrying the JALRALOR property count. The first match
                     ' wins, and its inspector is kept for the memo check.
-                    If CType(CType(CType(My.Component.ApplicationManager.Application, O.Outlook.Application).ActiveExplorer.Selection(i), Object), O.Outlook.AppointmentItem).UserProperties.Item("JALRALOR") IsNot Nothing Then
-                        itemInspector = CType(My.Component.ApplicationManager.Application, O.Outlook.Application).ActiveExplorer.Selection(i).GetInspector()
+                    If CType(CType(My.Component.ApplicationManager.Application.ActiveExplorer.Selection(i), Object), O.Outlook.AppointmentItem).UserProperties.Item("JALRALOR") IsNot Nothing Then
+                        itemInspector = My.Component.ApplicationManager.Application.ActiveExplorer.Selection(i).GetInspector()
                         Return True
                     End If
                 End If
@@ -442,7 +442,7 @@ Friend Class AU7x6305
         Dim selectedInExplorer As Boolean = False
         Dim selectedInInspector As Boolean = False
 
-        selectedInExplorer = IsMemoSelectedFromObject(CType(My.Component.ApplicationManager.Application, O.Outlook.Application).ActiveExplorer())
+        selectedInExplorer = IsMemoSelectedFromObject(My.Component.ApplicationManager.Application.ActiveExplorer())
 
         ' The inspector is probed only when one was stored and it still answers. The window it
         ' refers to may have been closed since the selection check.

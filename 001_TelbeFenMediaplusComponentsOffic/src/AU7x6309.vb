@@ -186,7 +186,7 @@ Friend Class AU7x6309
             End If
 
             taskItem = My.Component.ApplicationManager.Application.CreateItem(OutlookInterop.OlItemType.olTaskItem)
-            taskItem.Subject = CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("subject_task")
+            taskItem.Subject = My.Component.Resources.AuResources.GetStringValue("subject_task")
             ' The start is one day after today and the due date two days after that. For
             ' example, if today is day 0, the start is day 1 and the due date is day 3.
             taskItem.StartDate = Today.AddDays(1)
@@ -213,10 +213,10 @@ Friend Class AU7x6309
             ' integer implicitly. It reads resources "item-1" to "item-N". A count of 0 leaves
             ' the list empty, so no answer can score. A non-numeric count throws and surfaces
             ' as the InitComplete error.
-            For i As Integer = 1 To CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("item-count")
+            For i As Integer = 1 To My.Component.Resources.AuResources.GetStringValue("item-count")
                 ' Names are stored as resolved by getUserContactResolveName because
                 ' hasCorrectRecipient compares them with Recipient.Name using the = operator.
-                recipients.Add(jalralorManager.getUserContactResolveName(CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("item-" + i.ToString)))
+                recipients.Add(jalralorManager.getUserContactResolveName(My.Component.Resources.AuResources.GetStringValue("item-" + i.ToString)))
             Next
 
             retour = My.Component.InitComplete.FinalTasks()
@@ -322,7 +322,7 @@ Friend Class AU7x6309
 
             If Not hasCorrectRecipient(taskItem) Then
                 result.Score = 0
-                result.Message = CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_A")
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
                 Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 

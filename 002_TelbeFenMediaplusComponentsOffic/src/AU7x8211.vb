@@ -323,7 +323,7 @@ Friend Class AU7x8211
             If Not Directory.Exists(signatureFolderStandard) And Not Directory.Exists(signatureFolderFR) Then
 
                 result.Score = 0
-                result.Message = CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_SRF")
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
                 Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             ' This line is reached only when at least one of the two folders exists.

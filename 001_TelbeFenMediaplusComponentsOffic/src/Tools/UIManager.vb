@@ -214,7 +214,7 @@ Public Class UIManager
                         ' A child whose state texts include the invisible text from resources is
                         ' skipped together with all its descendants. A child with no name is not
                         ' searched further either.
-                        If hasAccStatetext(oChild, CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Var_UIInvisible_RoleName")) = False And oChild.accName(0) IsNot Nothing Then
+                        If hasAccStatetext(oChild, My.Component.Resources.AuResources.GetStringValue("Var_UIInvisible_RoleName")) = False And oChild.accName(0) IsNot Nothing Then
                             ' Case is ignored. Chr(146) is replaced by an apostrophe in the
                             ' accessible name only, never in sNameChild.
                             If oChild.accName(0).ToLower.Replace(Chr(146), "'") = sNameChild.ToLower Then
@@ -305,10 +305,10 @@ Public Class UIManager
     Private Function getAccessibleRoleText(ByVal role As AccessibleUIItemType) As String
         ' These resource role names must equal the text GetRoleText returns, ignoring case, or no
         ' child can ever match.
-        Dim sRole As String = CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Var_UIListItem_RoleName").ToString()
-        Dim sRole1 As String = CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Var_UIListItem1_RoleName").ToString()
-        Dim sRolePane As String = CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Var_UIPane_RoleName").ToString()
-        Dim sRolePane1 As String = CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Var_UIPane1_RoleName").ToString()
+        Dim sRole As String = My.Component.Resources.AuResources.GetStringValue("Var_UIListItem_RoleName").ToString()
+        Dim sRole1 As String = My.Component.Resources.AuResources.GetStringValue("Var_UIListItem1_RoleName").ToString()
+        Dim sRolePane As String = My.Component.Resources.AuResources.GetStringValue("Var_UIPane_RoleName").ToString()
+        Dim sRolePane1 As String = My.Component.Resources.AuResources.GetStringValue("Var_UIPane1_RoleName").ToString()
         Select Case role
             Case AccessibleUIItemType.ListItem : Return sRole
             Case AccessibleUIItemType.ListItem1 : Return sRole1
@@ -416,11 +416,11 @@ Public Class UIManager
         ' Each lookup starts again from the window, so the second try repeats the whole walk with
         ' the Pane1 role name.
         oAccCalendarOptions = getAccessibleChildByName(lptr, OBJID.WINDOW, _
-                                            CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("var_calendar_optionsName"), _
+                                            My.Component.Resources.AuResources.GetStringValue("var_calendar_optionsName"), _
                                                     AccessibleUIItemType.Pane)
         If (oAccCalendarOptions Is Nothing) Then
             oAccCalendarOptions = getAccessibleChildByName(lptr, OBJID.WINDOW, _
-                                            CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("var_calendar_optionsName"), _
+                                            My.Component.Resources.AuResources.GetStringValue("var_calendar_optionsName"), _
                                                     AccessibleUIItemType.Pane1)
         End If
         ' True means a pane with this name and one of the two pane roles was found, with no
@@ -449,11 +449,11 @@ Public Class UIManager
         End If
         ' The Pane role is tried first, and Pane1 only if nothing matched.
         accJournalPane = getAccessibleChildByName(lptr, OBJID.WINDOW, _
-                                            CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("var_NotesJournal_paneName"), _
+                                            My.Component.Resources.AuResources.GetStringValue("var_NotesJournal_paneName"), _
                                                  AccessibleUIItemType.Pane)
         If accJournalPane Is Nothing Then
             accJournalPane = getAccessibleChildByName(lptr, OBJID.WINDOW, _
-                                            CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("var_NotesJournal_paneName"), _
+                                            My.Component.Resources.AuResources.GetStringValue("var_NotesJournal_paneName"), _
                                                  AccessibleUIItemType.Pane1)
         End If
         TraceHelp.FinTrace("UIManager", "getAccnotesJournalPane")
@@ -475,11 +475,11 @@ Public Class UIManager
         End If
         ' This is the same two-role lookup as getAccnotesJournalPane, using the print pane name.
         accPrintPane = getAccessibleChildByName(lptr, OBJID.WINDOW, _
-                                            CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("var_print_paneName"), _
+                                            My.Component.Resources.AuResources.GetStringValue("var_print_paneName"), _
                                                 AccessibleUIItemType.Pane)
         If (accPrintPane Is Nothing) Then
             accPrintPane = getAccessibleChildByName(lptr, OBJID.WINDOW, _
-                                            CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("var_print_paneName"), _
+                                            My.Component.Resources.AuResources.GetStringValue("var_print_paneName"), _
                                                 AccessibleUIItemType.Pane1)
         End If
         TraceHelp.FinTrace("UIManager", "getAccPrintPane")
@@ -502,20 +502,20 @@ Public Class UIManager
         oAccControls = getAccessibleChildrenList(accPrint)
         ' The field is reset so that an earlier result cannot cut the search below short.
         piogetChildControl = Nothing
-        getChildinList(oAccControls, CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("var_memo_optionName"), AccessibleUIItemType.ListItem)
+        getChildinList(oAccControls, My.Component.Resources.AuResources.GetStringValue("var_memo_optionName"), AccessibleUIItemType.ListItem)
         If (piogetChildControl Is Nothing) Then
             ' No reset is needed here, because this call only runs while the field is still
             ' Nothing.
-            getChildinList(oAccControls, CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("var_memo_optionName"), AccessibleUIItemType.ListItem1)
+            getChildinList(oAccControls, My.Component.Resources.AuResources.GetStringValue("var_memo_optionName"), AccessibleUIItemType.ListItem1)
         End If
         If (piogetChildControl IsNot Nothing) Then
             TraceHelp.FinTrace("UIManager", "isMemoPrintSelected")
             Dim bselected As Boolean = False
             ' Either of two selected-state texts counts. Both are read with GetBaseStringValue
             ' rather than GetStringValue.
-            bselected = hasAccStatetext(piogetChildControl, CType(My.Component.Resources.AuResources, ResourceManager).GetBaseStringValue("Var_UISelected_StateText"))
+            bselected = hasAccStatetext(piogetChildControl, My.Component.Resources.AuResources.GetBaseStringValue("Var_UISelected_StateText"))
             If (bselected = False) Then
-                bselected = hasAccStatetext(piogetChildControl, CType(My.Component.Resources.AuResources, ResourceManager).GetBaseStringValue("Var_UISelected1_StateText"))
+                bselected = hasAccStatetext(piogetChildControl, My.Component.Resources.AuResources.GetBaseStringValue("Var_UISelected1_StateText"))
                 Return bselected
             End If
             Return bselected

@@ -192,7 +192,7 @@ Public Class UIManager
                         sAccRoleText = getAccRoleText(Convert.ToUInt32(ioAccChild.accRole(0)))
 
                         ' ne pas prendre en compte les noeuds invisibles ni les noeuds sans nom associé
-                        If Not hasAccStatetext(ioAccChild, CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_UIInvisible_RoleName")) And ioAccChild.accName(0) IsNot Nothing Then
+                        If Not hasAccStatetext(ioAccChild, My.Component.Resources.AuResources.GetStringValue("Var_UIInvisible_RoleName")) And ioAccChild.accName(0) IsNot Nothing Then
 
                             ' Chr(146) in the element name is turned into a plain apostrophe, and
                             ' both sides are lowercased. The search name itself is only
@@ -290,10 +290,10 @@ Public Class UIManager
     ''' <remarks></remarks>
     Private Function getAccessibleRoleText(ByVal role As TelbeFen.Mediaplus.Components.Office.V2016.Outlook.AssignedUnits.Tools.UIManager.AccessibleUIItemType) As String
         Dim isRoleName As String
-        Dim isListItemRoleName As String = CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_UIListItem_RoleName").ToString
-        Dim isListItemRoleName1 As String = CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_UIListItem1_RoleName").ToString
-        Dim isPaneRoleName As String = CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_UIPane_RoleName").ToString
-        Dim isPaneRoleName1 As String = CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_UIPane1_RoleName").ToString
+        Dim isListItemRoleName As String = My.Component.Resources.AuResources.GetStringValue("Var_UIListItem_RoleName").ToString
+        Dim isListItemRoleName1 As String = My.Component.Resources.AuResources.GetStringValue("Var_UIListItem1_RoleName").ToString
+        Dim isPaneRoleName As String = My.Component.Resources.AuResources.GetStringValue("Var_UIPane_RoleName").ToString
+        Dim isPaneRoleName1 As String = My.Component.Resources.AuResources.GetStringValue("Var_UIPane1_RoleName").ToString
 
         Select Case role
             Case AccessibleUIItemType.ListItem
@@ -405,12 +405,12 @@ Public Class UIManager
         Dim ioAccCalOptionsPane As Accessibility.IAccessible = Nothing
         TraceHelp.DebutTrace("UIManager", "isVisibleCalendarOptions")
 
-        ioAccCalOptionsPane = getAccessibleChildByName(lptr, OBJID.WINDOW, CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_calendar_optionsName"), AccessibleUIItemType.Pane)
+        ioAccCalOptionsPane = getAccessibleChildByName(lptr, OBJID.WINDOW, My.Component.Resources.AuResources.GetStringValue("var_calendar_optionsName"), AccessibleUIItemType.Pane)
 
         ' Role names differ between language versions, so the pane role is tried first and its
         ' second variant after it. Each attempt walks the whole window tree again.
         If ioAccCalOptionsPane Is Nothing Then
-            ioAccCalOptionsPane = getAccessibleChildByName(lptr, OBJID.WINDOW, CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_calendar_optionsName"), AccessibleUIItemType.Pane1)
+            ioAccCalOptionsPane = getAccessibleChildByName(lptr, OBJID.WINDOW, My.Component.Resources.AuResources.GetStringValue("var_calendar_optionsName"), AccessibleUIItemType.Pane1)
         End If
 
         If ioAccCalOptionsPane IsNot Nothing Then
@@ -434,10 +434,10 @@ Public Class UIManager
         If lptr.ToInt32 = 0 Then
             Return Nothing
         Else
-            ioAccPrintPane = getAccessibleChildByName(lptr, OBJID.WINDOW, CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_NotesJournal_paneName"), AccessibleUIItemType.Pane)
+            ioAccPrintPane = getAccessibleChildByName(lptr, OBJID.WINDOW, My.Component.Resources.AuResources.GetStringValue("var_NotesJournal_paneName"), AccessibleUIItemType.Pane)
 
             If ioAccPrintPane Is Nothing Then
-                ioAccPrintPane = getAccessibleChildByName(lptr, OBJID.WINDOW, CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_NotesJournal_paneName"), AccessibleUIItemType.Pane1)
+                ioAccPrintPane = getAccessibleChildByName(lptr, OBJID.WINDOW, My.Component.Resources.AuResources.GetStringValue("var_NotesJournal_paneName"), AccessibleUIItemType.Pane1)
             End If
             TraceHelp.FinTrace("UIManager", "getAccnotesJournalPane")
             Return ioAccPrintPane
@@ -453,10 +453,10 @@ Public Class UIManager
         If lptr.ToInt32 = 0 Then
             Return Nothing
         Else
-            ioAccPrintPane = getAccessibleChildByName(lptr, OBJID.WINDOW, CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_print_paneName"), AccessibleUIItemType.Pane)
+            ioAccPrintPane = getAccessibleChildByName(lptr, OBJID.WINDOW, My.Component.Resources.AuResources.GetStringValue("var_print_paneName"), AccessibleUIItemType.Pane)
 
             If ioAccPrintPane Is Nothing Then
-                ioAccPrintPane = getAccessibleChildByName(lptr, OBJID.WINDOW, CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_print_paneName"), AccessibleUIItemType.Pane1)
+                ioAccPrintPane = getAccessibleChildByName(lptr, OBJID.WINDOW, My.Component.Resources.AuResources.GetStringValue("var_print_paneName"), AccessibleUIItemType.Pane1)
             End If
             TraceHelp.FinTrace("UIManager", "getAccPrintPane")
             Return ioAccPrintPane
@@ -479,9 +479,9 @@ Public Class UIManager
             ' cleared so a match from an earlier search cannot be returned.
             piogetChildControl = Nothing
             'Avec l'internationalisation les libellés changent, tout dépend de la version de langue donc essayer les deux cas
-            getChildinList(aiopoAccChildList, CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_memo_optionName"), AccessibleUIItemType.ListItem)
+            getChildinList(aiopoAccChildList, My.Component.Resources.AuResources.GetStringValue("var_memo_optionName"), AccessibleUIItemType.ListItem)
             If piogetChildControl Is Nothing Then
-                getChildinList(aiopoAccChildList, CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_memo_optionName"), AccessibleUIItemType.ListItem1)
+                getChildinList(aiopoAccChildList, My.Component.Resources.AuResources.GetStringValue("var_memo_optionName"), AccessibleUIItemType.ListItem1)
             End If
 
             If piogetChildControl IsNot Nothing Then
@@ -490,9 +490,9 @@ Public Class UIManager
 
                 Dim piogetisMemoPrintSelected As Boolean = False
                 ' Either of the two selected-state texts counts as selected.
-                piogetisMemoPrintSelected = hasAccStatetext(piogetChildControl, CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetBaseStringValue("Var_UISelected_StateText"))
+                piogetisMemoPrintSelected = hasAccStatetext(piogetChildControl, My.Component.Resources.AuResources.GetBaseStringValue("Var_UISelected_StateText"))
                 If Not piogetisMemoPrintSelected Then
-                    piogetisMemoPrintSelected = hasAccStatetext(piogetChildControl, CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetBaseStringValue("Var_UISelected1_StateText"))
+                    piogetisMemoPrintSelected = hasAccStatetext(piogetChildControl, My.Component.Resources.AuResources.GetBaseStringValue("Var_UISelected1_StateText"))
                     Return piogetisMemoPrintSelected
                 Else
                     Return piogetisMemoPrintSelected

@@ -54,7 +54,7 @@ Friend Class AU7x6106
             If output.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then Return output
             output = My.Component.PreInit.IsDialogBoxClosed
 
-            If output.ReadyState <> 1 Then
+            If output.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return output
             End If
 
@@ -66,7 +66,7 @@ Friend Class AU7x6106
 
             'SPECIFIC - Check if the correct account has been created
             output = My.Component.PreInit.isCorrectAccount
-            If output.ReadyState <> 1 Then
+            If output.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return output
             End If
 
@@ -139,7 +139,7 @@ Friend Class AU7x6106
             Dim output As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
             output = My.Component.InitComplete.CommonTasks
 
-            If output.ReadyState <> 1 Then
+            If output.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Trace.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return output
             End If
@@ -162,7 +162,7 @@ Friend Class AU7x6106
             ' already be set. This is why the lookup follows Display() and Activate().
             My.Component.ApplicationManager.ActiveInspectorHandle = dialogBox.findHwndWindow(newMailItem.GetInspector.Caption, "rctrl_renwnd32")
             output = My.Component.InitComplete.FinalTasks
-            If output.ReadyState <> 1 Then
+            If output.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Trace.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return output
             End If

@@ -717,7 +717,7 @@ Friend Class AU7x6308
         Dim myTableView As TableView
 
         For Each myView In myContactFolder.Views
-            If (myView.ViewType = 0) Then
+            If (myView.ViewType = OlViewType.olTableView) Then
                 myTableView = myView
                 folders = New List(Of String)
                 For Each folder As MAPIFolder In C.ApplicationManager.Application.GetNamespace("MAPI").GetDefaultFolder(OlDefaultFolders.olFolderContacts).Folders
@@ -743,7 +743,7 @@ Friend Class AU7x6308
             For Each ObjList() As Object In initListViews
                 find = False
                 For Each myView As View In myContactFolder.Views
-                    If myView.ViewType = 0 AndAlso myView.Name = ObjList(0) Then
+                    If myView.ViewType = OlViewType.olTableView AndAlso myView.Name = ObjList(0) Then
                         find = True
                         restoreView(myView, ObjList(1))
                         Exit For

@@ -72,26 +72,26 @@ Friend Class AU7x6408
             r = My.Component.PreInit.initAU(Resources)
             ' A ReadyState other than 1 is returned unchanged, and the remaining steps are
             ' skipped.
-            If r.ReadyState <> 1 Then Return r
+            If r.ReadyState <> ReadyState.EnuReadyState.OK Then Return r
 
             ' application check
             r = My.Component.PreInit.IsValidApplication()
-            If r.ReadyState <> 1 Then Return r
+            If r.ReadyState <> ReadyState.EnuReadyState.OK Then Return r
 
             ' check if dialog box is opening
             r = My.Component.PreInit.IsDialogBoxClosed()
-            If r.ReadyState <> 1 Then Return r
+            If r.ReadyState <> ReadyState.EnuReadyState.OK Then Return r
 
             ' save registry values
             My.Component.PreInit.SaveRegistryValues(userParameters)
 
             ' initialization of the Outlook application
             r = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Paths)
-            If r.ReadyState <> 1 Then Return r
+            If r.ReadyState <> ReadyState.EnuReadyState.OK Then Return r
 
             ' check if we pass a correct account
             r = My.Component.PreInit.isCorrectAccount()
-            If r.ReadyState <> 1 Then Return r
+            If r.ReadyState <> ReadyState.EnuReadyState.OK Then Return r
 
             ' save option and set it to default
             My.Component.PreInit.SaveParamUser(userParameters)
@@ -101,7 +101,7 @@ Friend Class AU7x6408
             common.displayExplorer(OlDefaultFolders.olFolderCalendar, OlWindowState.olMaximized)
 
             r = My.Component.PreInit.FinalTasks()
-            If r.ReadyState <> 1 Then
+            If r.ReadyState <> ReadyState.EnuReadyState.OK Then
                 TraceHelp.FinTrace(Me.[GetType]().ToString(), "PreInit")
                 Return r
             End If
@@ -129,7 +129,7 @@ Friend Class AU7x6408
             Dim r As ReadyState
 
             r = My.Component.Init.CommonTasks()
-            If r.ReadyState <> 1 Then
+            If r.ReadyState <> ReadyState.EnuReadyState.OK Then
                 TraceHelp.FinTrace(Me.[GetType]().ToString(), "Init")
                 Return r
             End If
@@ -168,7 +168,7 @@ Friend Class AU7x6408
             Dim r As ReadyState
 
             r = My.Component.InitComplete.CommonTasks()
-            If r.ReadyState <> 1 Then
+            If r.ReadyState <> ReadyState.EnuReadyState.OK Then
                 TraceHelp.FinTrace(Me.[GetType]().ToString(), "InitComplete")
                 Return r
             End If
@@ -184,7 +184,7 @@ Friend Class AU7x6408
 
 
             r = My.Component.InitComplete.FinalTasks()
-            If r.ReadyState <> 1 Then
+            If r.ReadyState <> ReadyState.EnuReadyState.OK Then
                 TraceHelp.FinTrace(Me.[GetType]().ToString(), "InitComplete")
                 Return r
             End If
@@ -210,16 +210,16 @@ Friend Class AU7x6408
             Dim r As ReadyState
 
             r = My.Component.PreTest.CommonTasks()
-            If r.ReadyState <> 1 Then Return r
+            If r.ReadyState <> ReadyState.EnuReadyState.OK Then Return r
 
             r = My.Component.PreTest.hasExplorer()
-            If r.ReadyState <> 1 Then Return r
+            If r.ReadyState <> ReadyState.EnuReadyState.OK Then Return r
 
             ' The application is activated before the learner works in it.
             My.Component.ApplicationManager.Activate(False)
 
             r = My.Component.PreTest.FinalTasks()
-            If r.ReadyState <> 1 Then
+            If r.ReadyState <> ReadyState.EnuReadyState.OK Then
                 TraceHelp.FinTrace(Me.[GetType]().ToString(), "PreTest")
                 Return r
             End If
@@ -337,7 +337,7 @@ Friend Class AU7x6408
             Dim attachmentsList As List(Of Attachment)
             Dim r As ReadyState
             r = My.Component.TestComplete.CommonTasks()
-            If r.ReadyState <> 1 Then
+            If r.ReadyState <> ReadyState.EnuReadyState.OK Then
                 ' This early return skips RestoreParamUser and the view removal. Only registry
                 ' values are restored, and not for state 3.
                 If r.ReadyState <> ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then

@@ -137,17 +137,17 @@ Friend Class AU7x6411
 
             ' Init la fonction parent
             Dim localReadyState As AssignedUnit.ReadyState = My.Component.PreInit.initAU(Resources)
-            If localReadyState.ReadyState <> 1 Then
+            If localReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return localReadyState
             End If
 
             localReadyState = My.Component.PreInit.IsValidApplication()
-            If localReadyState.ReadyState <> 1 Then
+            If localReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return localReadyState
             End If
 
             localReadyState = My.Component.PreInit.IsDialogBoxClosed()
-            If localReadyState.ReadyState <> 1 Then
+            If localReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return localReadyState
             End If
 
@@ -156,12 +156,12 @@ Friend Class AU7x6411
             My.Component.PreInit.SaveRegistryValues(userParameters)
 
             localReadyState = My.Component.PreInit.CommonTasks(My.Component.Resources.AuResources.ApplicationProcessName, Paths)
-            If localReadyState.ReadyState <> 1 Then
+            If localReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return localReadyState
             End If
 
             localReadyState = My.Component.PreInit.isCorrectAccount()
-            If localReadyState.ReadyState <> 1 Then
+            If localReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return localReadyState
             End If
 
@@ -173,7 +173,7 @@ Friend Class AU7x6411
             common.displayExplorer(OutlookInterop.OlDefaultFolders.olFolderContacts, OutlookInterop.OlWindowState.olMaximized)
 
             localReadyState = My.Component.PreInit.FinalTasks()
-            If localReadyState.ReadyState <> 1 Then
+            If localReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return localReadyState
             End If
@@ -214,7 +214,7 @@ Friend Class AU7x6411
         Try
 
             Dim localReadyState As AssignedUnit.ReadyState = My.Component.Init.CommonTasks()
-            If localReadyState.ReadyState <> 1 Then
+            If localReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
                 Return localReadyState
             End If
@@ -285,7 +285,7 @@ Friend Class AU7x6411
 
             ' Init la fonction parent
             Dim localReadyState As AssignedUnit.ReadyState = My.Component.InitComplete.CommonTasks()
-            If localReadyState.ReadyState <> 1 Then
+            If localReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return localReadyState
             End If
@@ -297,7 +297,7 @@ Friend Class AU7x6411
             updateCurrentView()
 
             localReadyState = My.Component.InitComplete.FinalTasks()
-            If localReadyState.ReadyState <> 1 Then
+            If localReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Return localReadyState
             End If
@@ -339,12 +339,12 @@ Friend Class AU7x6411
         Try
 
             Dim localReadyState As AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks()
-            If localReadyState.ReadyState <> 1 Then
+            If localReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return localReadyState
             End If
 
             localReadyState = My.Component.PreTest.hasExplorer()
-            If localReadyState.ReadyState <> 1 Then
+            If localReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return localReadyState
             End If
 
@@ -353,29 +353,29 @@ Friend Class AU7x6411
 
             ' Test la présence d'un explorer de contacts
             localReadyState = My.Component.PreTest.hasCorrectExplorer(ApplicationManager.Application.ActiveExplorer, OutlookInterop.OlItemType.olContactItem)
-            If localReadyState.ReadyState <> 1 Then
+            If localReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return localReadyState
             End If
 
             jalralorExercizeFolder = jalralorManager.getJalralorExerciseFolder(OutlookInterop.OlDefaultFolders.olFolderContacts)
 
             localReadyState = My.Component.PreTest.FolderExists(jalralorExercizeFolder)
-            If localReadyState.ReadyState <> 1 Then
+            If localReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return localReadyState
             End If
 
             localReadyState = My.Component.PreTest.isFolderActive(jalralorExercizeFolder)
-            If localReadyState.ReadyState <> 1 Then
+            If localReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return localReadyState
             End If
 
             localReadyState = My.Component.PreTest.isJalralorFolderNumberItemsCorrect(jalralorExercizeFolder)
-            If localReadyState.ReadyState <> 1 Then
+            If localReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return localReadyState
             End If
 
             localReadyState = My.Component.PreTest.isCurrentViewActive("JALRALOR", OutlookInterop.OlViewType.olTableView, jalralorExercizeFolder)
-            If localReadyState.ReadyState <> 1 Then
+            If localReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Return localReadyState
             End If
 
@@ -383,7 +383,7 @@ Friend Class AU7x6411
             ' All three categories created in Init must still exist.
             For i = 1 To 3
                 localReadyState = My.Component.PreTest.hasStillCategory(My.Component.Resources.AuResources.GetStringValue("category_name_" & i.ToString()))
-                If localReadyState.ReadyState <> 1 Then
+                If localReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     Return localReadyState
                 End If
             Next
@@ -409,7 +409,7 @@ Friend Class AU7x6411
             Next i
 
             localReadyState = My.Component.PreTest.FinalTasks()
-            If localReadyState.ReadyState <> 1 Then
+            If localReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return localReadyState
             End If
@@ -491,7 +491,7 @@ Friend Class AU7x6411
         Try
 
             Dim localReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks()
-            If localReadyState.ReadyState <> 1 Then
+            If localReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 If localReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndWaitForManualAction Then
                     My.Component.TestComplete.RestoreRegistryValues(userParameters)
                 End If

@@ -176,8 +176,7 @@ Namespace My.Component
             Try
                 ' Marshal.GetActiveObject throws when no instance is registered in the running
                 ' object table. Callers receive Nothing in that case.
-                Dim obj = Marshal.GetActiveObject(sAppName)
-                Return obj
+                Return Marshal.GetActiveObject(sAppName)
             Catch ex As Exception
                 Return Nothing
             End Try

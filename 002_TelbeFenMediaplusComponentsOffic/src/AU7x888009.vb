@@ -7,10 +7,9 @@ Imports TelbeFen.Mediaplus.Components.Office.V2016.Outlook
 Friend Class AU7x888009
 Inherits AssignedUnitModel
 
-    'SOF - GSTR_20120405_22481 "RMO - Bravo non redonné sur les animations Flash" 
+    'Bravo non redonné sur les animations Flash
 	
     Private userParameters As New UserParameters
-    'EOF - GSTR_20120405_22481 "RMO - Bravo non redonné sur les animations Flash"
 
     Public Overrides ReadOnly Property Type() As enuAuType
         Get
@@ -136,7 +135,7 @@ Inherits AssignedUnitModel
     End Function
 
     '*****************************************
-    ' SOF : GSTR_20120405_22481 - Animations flash et bravo non redonné à la fin de l'animation
+    ' Animations flash et bravo non redonné à la fin de l'animation
     'Raison : le flash n'affiche plus le bravo donc il a fallut passer par un test et un retour
     '         de score mais le problème est que le func retournre un scrore, du coup il faut le
     '         passer par référence.
@@ -169,7 +168,7 @@ Inherits AssignedUnitModel
             ' caller holds this new Result rather than its earlier one.
             result = New Client.Plugin.Interfaces.AssignedUnit.Result
             '***********************************************
-            ' FIN - SOF : GSTR_20120405_22481 - Animations flash et bravo non redonné à la fin de l'animation
+            ' Animations flash et bravo non redonné à la fin de l'animation
             'Raison : SOF pour empêcher retour score = 0 et mauvais feed back dans le cas ou la 
             '         l'animation contient le bravo dans la dernière image. Comment faire autrement.
             result.Score = If(CType(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", "Bravo"), Boolean), 100, 0)
@@ -181,7 +180,6 @@ Inherits AssignedUnitModel
             Else
                 result.Message = My.Component.Resources.AuResources.GetBaseStringValue("Html_WellDone_AnimComp")
             End If
-            'FIN - SOF : GSTR_20120405_22481 - Animations flash et bravo non redonné à la fin de l'animation
 
         Catch apEx As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "Test")
@@ -212,7 +210,6 @@ Inherits AssignedUnitModel
         ' The container is closed only here, after Test has read the Flash variable, since the
         ' variable can only be read while the container is open.
         Try
-            'Modification GSTR_20080303_21353  26/03/2008
 
             'Fermeture du container HTML
             My.Component.ApplicationManager.CloseHtmlContainer()
@@ -227,7 +224,6 @@ Inherits AssignedUnitModel
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw apEx
         End Try
-        'Fin Modification GSTR_20080303_21353
 
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete()

@@ -170,7 +170,7 @@ Namespace Tools
             Try
                 defaultStore = My.Component.ApplicationManager.Application.Session.DefaultStore
             Catch ex As Exception
-                '22307 - le défautStore n'est pas renvoyé en cas de profil OffLine. Donc, en cas de Profil OffLine, il faut renvoyer false
+                'le défautStore n'est pas renvoyé en cas de profil OffLine. Donc, en cas de Profil OffLine, il faut renvoyer false
                 '   car le fichier .ost n'a pas été modifié donc pas de RCMD possible
             End Try
             ' A session without a default store or a profile name counts as not connected.
@@ -283,7 +283,7 @@ Namespace Tools
 
             TraceHelp.DebutTrace("Common", "restoreDefaultFolder")
             Try
-                '22307 - ( 20/11/2014 ) : Cas de 2 explorer(dont 1 minimisé), RCMD fermée
+                '( 20/11/2014 ) : Cas de 2 explorer(dont 1 minimisé), RCMD fermée
                 lastFodler = getFolderFromId(userParameters.activeFolderEntryId, userParameters.activeFolderStoreId)
                 If lastFodler IsNot Nothing Then
                     ' With no explorer open, a new one is created on the saved folder. Otherwise
@@ -309,9 +309,9 @@ Namespace Tools
                 ' visible window.
                 explorer.Display()
                 explorer.Activate()
-                If userParameters.countExplorers <> 0 Then '22307 - Cas de clic rapide sur icone RCMD : si pas de fin, ne restaure pas l'état du dossier à la bonne WindowsState
+                If userParameters.countExplorers <> 0 Then 'Cas de clic rapide sur icone RCMD : si pas de fin, ne restaure pas l'état du dossier à la bonne WindowsState
                     explorer.WindowState = userParameters.explorerWindowState
-                    '22307 - ( 20/11/2014 ) : Cas de 2 explorer(dont 1 minimisé), RCMD fermée
+                    '( 20/11/2014 ) : Cas de 2 explorer(dont 1 minimisé), RCMD fermée
                 Else
                     ' A count of 0 means no window state was saved, so the window is maximized.
                     explorer.WindowState = OlWindowState.olMaximized
@@ -602,7 +602,7 @@ Namespace Tools
             Try
                 If inspector IsNot Nothing Then
                     ' Récupérer le handler associé à un maitre détail
-                    '22307 - Le nom de la classe nommè rctrl_renwnd32 évolue partiellement et les deux derniers chiffres peuvent prendre n'importe quelles valeurs (p. ex. rctrl_renwnd3264) pour Outlook 2013. Hormis ceci, le comportement est identique à Outlook 2007 et Outlook 2010.
+                    'Le nom de la classe nommè rctrl_renwnd32 évolue partiellement et les deux derniers chiffres peuvent prendre n'importe quelles valeurs (p. ex. rctrl_renwnd3264) pour Outlook 2013. Hormis ceci, le comportement est identique à Outlook 2007 et Outlook 2010.
                     Dim hwnd As IntPtr = dialogBox.findHwndWindow(inspector.Caption, "rctrl_renwnd32")
 
                     ' valider l'ouverture de la fenetre maitre détail
@@ -640,7 +640,7 @@ Namespace Tools
         ''' </summary>
         ''' <param name="item">Element dont on veut récupérer le messageClass</param>
         ''' <returns>Le messageClass ou une chaine vide</returns>
-        ''' <remarks>Ticket 3422 : developpement plugin outlook 2003 et 2007</remarks>
+        ''' <remarks>developpement plugin outlook 2003 et 2007</remarks>
         Public Function getClassProperty(ByVal item As Object) As String
             Dim messageClass As String = ""
             TraceHelp.DebutTrace("Common", "getClassProperty")

@@ -1070,7 +1070,6 @@ Namespace Tools
 
                 ' The same subject text is also written to property 0x0070001F.
                 mail.PropertyAccessor.SetProperty("http://schemas.microsoft.com/mapi/proptag/0x0070001F", My.Component.Resources.AuResources.GetStringValue(nameResource + "_property_subject"))
-                ' TASK19859
                 mail.PropertyAccessor.SetProperty("http://schemas.microsoft.com/mapi/proptag/0x0099001E", "JALRALOR" + nameResource)
                 ' The received date is copied from the sent date header, so the mail shows the
                 ' same time in both fields.
@@ -1094,7 +1093,6 @@ Namespace Tools
                 If My.Component.Resources.AuResources.GetStringValue(nameResource + "_property_unread").ToLower = "true" Then
                     mail.UnRead = True
                 End If
-                '' ENDTASK19859
 
             Catch WindowsException As TelbeFen.Common.Exceptions.WindowsApplicationException
                 TraceHelp.FinTrace("JalralorFolderManager", "editJalralorMailProperties")

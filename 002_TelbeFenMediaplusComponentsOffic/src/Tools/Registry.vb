@@ -291,7 +291,7 @@ Namespace Tools
             Dim regKeyName As String = HKCU_OFFICE_OUTLOOK
             Dim regKey2 As String = "Software\Microsoft\Windows NT\CurrentVersion\Windows Messaging Subsystem\Profiles"
             Dim ssmValueDefaultProfile As String = "DefaultProfile"
-            Dim ssmAppPaths As String = "0a0d020000000000c000000000000046"
+            Dim DataSubKeyMRA As String = "0a0d020000000000c000000000000046"
             Dim currentProfileName As String = ""
             Dim regkey As RegistryKey = Nothing
             TraceHelp.DebutTrace((Me.GetType).ToString, "getMruRegKey")
@@ -316,7 +316,7 @@ Namespace Tools
                 parentKey.Close()
                 If Not regkey Is Nothing Then
                     parentKey = regkey
-                    regkey = parentKey.OpenSubKey(ssmAppPaths, True)
+                    regkey = parentKey.OpenSubKey(DataSubKeyMRA, True)
                     parentKey.Close()
                     If Not regkey Is Nothing Then
                         TraceHelp.FinTrace((Me.GetType).ToString, "getMruRegKey")

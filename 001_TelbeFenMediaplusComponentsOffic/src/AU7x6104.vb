@@ -48,7 +48,7 @@ Friend Class AU7x6104
             Return DirectCast(MyBase.Paths, TelbeFen.Mediaplus.Components.Office.V2013.Outlook.Component.Paths)
         End Get
         Set(ByVal Value As TelbeFen.Mediaplus.Components.Office.V2013.Outlook.Component.Paths)
-            MyBase.Paths = DirectCast(Value, TelbeFen.Mediaplus.Client.Plugin.Base.V1.Component.Paths)
+            MyBase.Paths = Value
         End Set
     End Property
 

@@ -379,7 +379,7 @@ Friend Class AU7x6305
                 If TypeOf My.Component.ApplicationManager.Application.ActiveExplorer.Selection(i) Is O.Outlook.AppointmentItem Then
                     ' Only appointments carrying the JALRALOR property count. The first match
                     ' wins, and its inspector is kept for the memo check.
-                    If CType(CType(My.Component.ApplicationManager.Application.ActiveExplorer.Selection(i), Object), O.Outlook.AppointmentItem).UserProperties.Item("JALRALOR") IsNot Nothing Then
+                    If CType(My.Component.ApplicationManager.Application.ActiveExplorer.Selection(i), O.Outlook.AppointmentItem).UserProperties.Item("JALRALOR") IsNot Nothing Then
                         itemInspector = My.Component.ApplicationManager.Application.ActiveExplorer.Selection(i).GetInspector()
                         Return True
                     End If

@@ -64,7 +64,7 @@ Friend Class AU7x6413
             Return CType(MyBase.Paths, Outlook.Component.Paths)
         End Get
         Set(ByVal value As Outlook.Component.Paths)
-            MyBase.Paths = CType(value, Base.V1.Component.Paths)
+            MyBase.Paths = value
         End Set
     End Property
 

@@ -200,9 +200,9 @@ Class AU7x888008
             ' Only 0 and 100 can reach this check, so any non-zero score gets the well-done
             ' message.
             If (result.Score = 0) Then
-                result.Message = CStr(My.Component.Resources.AuResources.GetBaseStringValue("Html_Response_A_AnimComp"))
+                result.Message = My.Component.Resources.AuResources.GetBaseStringValue("Html_Response_A_AnimComp")
             Else
-                result.Message = CStr(My.Component.Resources.AuResources.GetBaseStringValue("Html_WellDone_AnimComp"))
+                result.Message = My.Component.Resources.AuResources.GetBaseStringValue("Html_WellDone_AnimComp")
             End If
 
         Catch ex As TelbeFen.Common.Exceptions.WindowsApplicationException

@@ -101,7 +101,7 @@ Namespace My.Component
 
             Catch ex As Exception
                 Dim wexAU As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant l'appel FinalTasks du PreTest de chaque question", ex)
-                Trace.TraceError("Error : " & CStr(wexAU.ToString))
+                Trace.TraceError("Error : " & wexAU.ToString)
                 TraceHelp.FinTrace("PreTest", "FinalTasks")
                 wexAU.ErrorNumber = enuExceptionNumber.PreTest_FinalTasks_Error
                 Throw wexAU
@@ -156,7 +156,7 @@ Namespace My.Component
             Catch ex As Exception
                 Dim wexAU As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant l'appel du CommonTasks de pré-test d'une AU", ex)
                 wexAU.ErrorNumber = enuExceptionNumber.PreTest_CommonTasks_Error
-                Trace.TraceError("Error : " & CStr(wexAU.ToString))
+                Trace.TraceError("Error : " & wexAU.ToString)
                 TraceHelp.FinTrace("PreTest", "CommonTasks")
                 Throw wexAU
 
@@ -213,7 +213,7 @@ Namespace My.Component
 
             Catch ex As Exception
                 Dim wexAU As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant l'appel de la fonction Pre-test.hasExplorer pour la vérification d'au moins un explorateur ouvert", ex)
-                Trace.TraceError("Error : " & CStr(wexAU.ToString))
+                Trace.TraceError("Error : " & wexAU.ToString)
                 TraceHelp.FinTrace("PreTest", "hasExplorer")
                 wexAU.ErrorNumber = enuExceptionNumber.PreTest_hasExplorer_Error
                 Throw wexAU
@@ -250,7 +250,7 @@ Namespace My.Component
 
             Catch ex As Exception
                 Dim wexAU As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant l'appel de la fonction Pre-test.isFolderActive pour la vérification du dossier actif", ex)
-                Trace.TraceError("Error : " & CStr(wexAU.ToString))
+                Trace.TraceError("Error : " & wexAU.ToString)
                 TraceHelp.FinTrace("PreTest", "isFolderActive")
                 wexAU.ErrorNumber = enuExceptionNumber.PreTest_isFolderActive_Error
                 Throw wexAU
@@ -287,7 +287,7 @@ Namespace My.Component
 
             Catch ex As Exception
                 Dim wexAU As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant l'appel de la fonction Pre-test.FolderExists pour la vérification de la présence d'un dossier", ex)
-                Trace.TraceError("Error : " & CStr(wexAU.ToString))
+                Trace.TraceError("Error : " & wexAU.ToString)
                 TraceHelp.FinTrace("PreTest", "FolderExists")
                 wexAU.ErrorNumber = enuExceptionNumber.PreTest_FolderExists_Error
                 Throw wexAU
@@ -332,7 +332,7 @@ Namespace My.Component
 
             Catch ex As Exception
                 Dim wexAU As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant l'appel de la fonction Pre-test.isJalralorFolderNumberItemsCorrect pour la vérification du nombre d'éléments dans le dossier JALRALOR exercice", ex)
-                Trace.TraceError("Error : " & CStr(wexAU.ToString))
+                Trace.TraceError("Error : " & wexAU.ToString)
                 TraceHelp.FinTrace("PreTest", "isJalralorFolderNumberItemsCorrect")
                 wexAU.ErrorNumber = enuExceptionNumber.PreTest_isJalralorFolderNumberItemsCorrect_Error
                 Throw wexAU
@@ -400,7 +400,7 @@ Namespace My.Component
 
             Catch ex As Exception
                 Dim wexAU As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant l'appel de la fonction Pre-test.hasCorrectItemInJalralorFolder pour la vérification d'un élément particulier dans le dossier JALRALOR exercice", ex)
-                Trace.TraceError("Error : " & CStr(wexAU.ToString))
+                Trace.TraceError("Error : " & wexAU.ToString)
                 TraceHelp.FinTrace("PreTest", "hasCorrectItemInFolder")
                 wexAU.ErrorNumber = enuExceptionNumber.PreTest_hasCorrectItemInFolder_Error
                 Throw wexAU
@@ -491,7 +491,7 @@ Namespace My.Component
 
             Catch ex As Exception
                 Dim wexAU As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant l'appel de la fonction Pre-test.isCorrectMail pour la vérification d'un mail correct dans le dossier JALRALOR exercice", ex)
-                Trace.TraceError("Error : " & CStr(wexAU.ToString))
+                Trace.TraceError("Error : " & wexAU.ToString)
                 TraceHelp.FinTrace("PreTest", "isCorrectMail")
                 wexAU.ErrorNumber = enuExceptionNumber.PreTest_isCorrectMail_Error
                 Throw wexAU
@@ -533,7 +533,7 @@ Namespace My.Component
 
             Catch ex As Exception
                 Dim wexAU As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant l'appel de la fonction Pre-test.hasCorrectExplorer pour la vérification du type de l'explorateur actif", ex)
-                Trace.TraceError("Error : " & CStr(wexAU.ToString))
+                Trace.TraceError("Error : " & wexAU.ToString)
                 TraceHelp.FinTrace("PreTest", "hasCorrectExplorer")
                 wexAU.ErrorNumber = enuExceptionNumber.PreTest_hasCorrectExplorer_Error
                 Throw wexAU
@@ -571,7 +571,7 @@ Namespace My.Component
 
             Catch ex As Exception
                 Dim wexAU As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant l'appel de la fonction Pre-test.isObjectOpened pour la vérification d'un objet ouvert", ex)
-                Trace.TraceError("Error : " & CStr(wexAU.ToString))
+                Trace.TraceError("Error : " & wexAU.ToString)
                 TraceHelp.FinTrace("PreTest", "isObjectOpened")
                 wexAU.ErrorNumber = enuExceptionNumber.PreTest_isObjectOpened_Error
                 Throw wexAU
@@ -624,7 +624,7 @@ Namespace My.Component
 
             Catch ex As Exception
                 Dim wexAU As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant l'appel de la fonction Pre-test.hasStillAttachments pour savoir si un mail contient toujours une pièce jointe", ex)
-                Trace.TraceError("Error : " & CStr(wexAU.ToString))
+                Trace.TraceError("Error : " & wexAU.ToString)
                 TraceHelp.FinTrace("PreTest", "hasStillAttachments")
                 wexAU.ErrorNumber = enuExceptionNumber.PreTest_hasStillAttachments_Error
                 Throw wexAU
@@ -681,7 +681,7 @@ Namespace My.Component
 
             Catch ex As Exception
                 Dim wexAU As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant l'appel de la fonction Pre-test.isCurrentViewActive pour savoir si l'affichage actuel a été modifié", ex)
-                Trace.TraceError("Error : " & CStr(wexAU.ToString))
+                Trace.TraceError("Error : " & wexAU.ToString)
                 TraceHelp.FinTrace("PreTest", "isCurrentViewActive")
                 wexAU.ErrorNumber = enuExceptionNumber.PreTest_isCurrentViewActive_Error
                 Throw wexAU
@@ -719,7 +719,7 @@ Namespace My.Component
 
             Catch ex As Exception
                 Dim wexAU As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant l'appel de la fonction Pre-test.hasStillCategory pour savoir si la catégorie existe toujours pour un contact", ex)
-                Trace.TraceError("Error : " & CStr(wexAU.ToString))
+                Trace.TraceError("Error : " & wexAU.ToString)
                 TraceHelp.FinTrace("PreTest", "hasStillCategory")
                 wexAU.ErrorNumber = enuExceptionNumber.PreTest_hasStillCategory_Error
                 Throw wexAU
@@ -758,7 +758,7 @@ Namespace My.Component
 
             Catch ex As Exception
                 Dim wexAU As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant l'appel de la fonction Pre-test.isValidSignature pour savoir si la signature créée est correcte", ex)
-                Trace.TraceError("Error : " & CStr(wexAU.ToString))
+                Trace.TraceError("Error : " & wexAU.ToString)
                 TraceHelp.FinTrace("PreTest", "isValidSignature")
                 wexAU.ErrorNumber = enuExceptionNumber.PreTest_isValidSignature_Error
                 Throw wexAU
@@ -828,7 +828,7 @@ Namespace My.Component
 
             Catch ex As Exception
                 Dim wexAU As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant l'appel de la fonction Pre-test.isCorrectContact pour la vérification d'un contact correct dans le dossier JALRALOR exercice", ex)
-                Trace.TraceError("Error : " & CStr(wexAU.ToString))
+                Trace.TraceError("Error : " & wexAU.ToString)
                 TraceHelp.FinTrace("PreTest", "isCorrectContact")
                 wexAU.ErrorNumber = enuExceptionNumber.PreTest_isCorrectContact_Error
                 Throw wexAU
@@ -880,7 +880,7 @@ Namespace My.Component
 
             Catch ex As Exception
                 Dim wexAU As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant l'appel de la fonction Pre-test.hasStillContactInAppointment pour savoir si le contact existe toujours dans le rendez-vous", ex)
-                Trace.TraceError("Error : " & CStr(wexAU.ToString))
+                Trace.TraceError("Error : " & wexAU.ToString)
                 TraceHelp.FinTrace("PreTest", "hasStillContactInAppointment")
                 wexAU.ErrorNumber = enuExceptionNumber.PreTest_hasStillContactInAppointment_Error
                 Throw wexAU
@@ -920,7 +920,7 @@ Namespace My.Component
 
             Catch ex As Exception
                 Dim wexAU As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant l'appel de la fonction Pre-test.hasRule pour la vérification de la présence de la règle", ex)
-                Trace.TraceError("Error : " & CStr(wexAU.ToString))
+                Trace.TraceError("Error : " & wexAU.ToString)
                 TraceHelp.FinTrace("PreTest", "hasRule")
                 wexAU.ErrorNumber = enuExceptionNumber.PreTest_hasRule_Error
                 Throw wexAU
@@ -980,7 +980,7 @@ Namespace My.Component
 
             Catch ex As Exception
                 Dim wexAU As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant l'appel de la fonction Pre-test.is410CorrectElements pour la vérification des messages présents dans les dossiers", ex)
-                Trace.TraceError("Error : " & CStr(wexAU.ToString))
+                Trace.TraceError("Error : " & wexAU.ToString)
                 TraceHelp.FinTrace("PreTest", "is410Correctelements")
                 wexAU.ErrorNumber = enuExceptionNumber.PreTest_isFolderActive_Error
                 Throw wexAU
@@ -1083,7 +1083,7 @@ Namespace My.Component
             Catch ex As Exception
                 Dim wexAU As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant l'appel de BookmarkExists du pré-test d'une AU", ex)
                 wexAU.ErrorNumber = enuExceptionNumber.PreTest_BookmarkExists_Error
-                Trace.TraceError("Error : " & CStr(wexAU.ToString))
+                Trace.TraceError("Error : " & wexAU.ToString)
                 TraceHelp.FinTrace("PreTest", "BookmarkExists")
                 Throw wexAU
 

@@ -127,8 +127,8 @@ Friend Class AU4x6104
 
             'Enregistrement des paramètres utilisateurs
             Dim executableName As String = resources.ApplicationProcessName
-            Dim officeObjects As My.Component.PreInit.AU101 = Nothing
-            My.Component.PreInit.CommonTasks(executableName, officeObjects)
+            Dim au101 As My.Component.PreInit.AU101 = Nothing
+            My.Component.PreInit.CommonTasks(executableName, au101)
 
             ' Must run before Init changes the window state, so TestComplete restores what the
             ' user had and not the exercise layout.

@@ -68,7 +68,7 @@ Friend Class AU4x6110
 
         Dim pbReady As AssignedUnit.ReadyState
         Dim psProcessName As String
-        Dim pblCommonTasks As My.Component.PreInit.AU101
+        Dim au101 As My.Component.PreInit.AU101
 
         WriteApartTrace.DebutTrace(Me.GetType.ToString(), "PreInit")
 
@@ -81,8 +81,8 @@ Friend Class AU4x6110
                 Return pbReady
             End If
             psProcessName = Resources.ApplicationProcessName
-            pblCommonTasks = Nothing
-            My.Component.PreInit.CommonTasks(psProcessName, pblCommonTasks)
+            au101 = Nothing
+            My.Component.PreInit.CommonTasks(psProcessName, au101)
             ''Save of user parameters
             userParameters = My.Component.PreInit.SaveUserParameters()
         Catch ex As WindowsApplicationException

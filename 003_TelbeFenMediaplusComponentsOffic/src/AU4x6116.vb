@@ -98,8 +98,8 @@ Friend Class AU4x6116
 
             ' Appel des taches communes de pré-initialisation
             Dim processName As String = Me.Resources.ApplicationProcessName
-            Dim processInstance As My.Component.PreInit.AU101 = Nothing
-            My.Component.PreInit.CommonTasks(processName, processInstance)
+            Dim au101 As My.Component.PreInit.AU101 = Nothing
+            My.Component.PreInit.CommonTasks(processName, au101)
 
             'Sauvegarde des paramètres utilisateurs
             userParameters = My.Component.PreInit.SaveUserParameters()

@@ -117,8 +117,8 @@ Friend Class AU4x6205
             End If
             Dim strApplicationProcessName As String = Me.Resources.ApplicationProcessName
             ' COMMON TASKS :
-            Dim parameters As My.Component.PreInit.AU101 = Nothing
-            My.Component.PreInit.CommonTasks(strApplicationProcessName, parameters)
+            Dim au101 As My.Component.PreInit.AU101 = Nothing
+            My.Component.PreInit.CommonTasks(strApplicationProcessName, au101)
 
             ' PROBES :
             userParameters = My.Component.PreInit.SaveUserParameters

@@ -64,9 +64,9 @@ Friend Class AU4x6207
             End If
 
             Dim applicationProcessName As String = Resources.ApplicationProcessName
-            Dim datasToChange As My.Component.PreInit.AU101 = Nothing
+            Dim au101 As My.Component.PreInit.AU101 = Nothing
 
-            My.Component.PreInit.CommonTasks(applicationProcessName, datasToChange)
+            My.Component.PreInit.CommonTasks(applicationProcessName, au101)
             savedUserParameters = My.Component.PreInit.SaveUserParameters()
 
         Catch ex As Exceptions.WindowsApplicationException

@@ -67,8 +67,8 @@ Friend Class AU4x6303
 
             Dim process As String = Resources.ApplicationProcessName
 
-            Dim convertedTasksAU101 As My.Component.PreInit.AU101 = Nothing
-            My.Component.PreInit.CommonTasks(process, convertedTasksAU101)
+            Dim au101 As My.Component.PreInit.AU101 = Nothing
+            My.Component.PreInit.CommonTasks(process, au101)
 
             ' The settings saved here are restored in TestComplete. If PreInit returns early
             ' because the application is not ready, this field stays Nothing.

@@ -116,11 +116,11 @@ Friend Class AU4x6305
             'fonctions propres aux UO
             '-------------------------------------------
             Dim processName As String = Resources.ApplicationProcessName
-            Dim propertySheetName As My.Component.PreInit.AU101 = Nothing  'Initialisation à nothing pour ne pas avoir d'erreur à la compilation
+            Dim au101 As My.Component.PreInit.AU101 = Nothing  'Initialisation à nothing pour ne pas avoir d'erreur à la compilation
 
-            ' propertySheetName is passed as Nothing, so this call gets no sheet-name object
+            ' au101 is passed as Nothing, so this call gets no AU101 object
             ' from this class.
-            My.Component.PreInit.CommonTasks(processName, propertySheetName)
+            My.Component.PreInit.CommonTasks(processName, au101)
 
             '-------------------------------------------
             'sauvegarde des paramètres utilisateurs (ceux spécifiés dans PreInit+PreInit.config)

@@ -89,8 +89,8 @@ Friend Class AU4x6403
 
             'Init de la fenetre
             Dim sApplicationProcessName As String = Me.Resources.ApplicationProcessName
-            Dim w As My.Component.PreInit.AU101 = Nothing
-            My.Component.PreInit.CommonTasks(sApplicationProcessName, w)
+            Dim au101 As My.Component.PreInit.AU101 = Nothing
+            My.Component.PreInit.CommonTasks(sApplicationProcessName, au101)
 
             ' These settings are kept for the whole life of the instance and are given back in
             ' TestComplete. This line must run before the test changes anything in the

@@ -71,8 +71,8 @@ Friend Class AU4x6410
 
             Dim processName As String = Resources.ApplicationProcessName
 
-            Dim appSettings As My.Component.PreInit.AU101 = Nothing
-            My.Component.PreInit.CommonTasks(processName, appSettings)
+            Dim au101 As My.Component.PreInit.AU101 = Nothing
+            My.Component.PreInit.CommonTasks(processName, au101)
 
             ' The user's application parameters are kept here so that TestComplete can put
             ' them back after grading.

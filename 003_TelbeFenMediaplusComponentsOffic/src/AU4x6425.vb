@@ -89,8 +89,8 @@ Friend Class AU4x6425
 
                ' Create a FileTypes object
                Dim oArgumentDictionary As String = Resources.ApplicationProcessName
-               Dim oFileTypes As My.Component.PreInit.AU101 = Nothing
-               My.Component.PreInit.CommonTasks(oArgumentDictionary, oFileTypes)
+               Dim au101 As My.Component.PreInit.AU101 = Nothing
+               My.Component.PreInit.CommonTasks(oArgumentDictionary, au101)
 
                ' Save settings in Userparameters object
                userParameters = My.Component.PreInit.SaveUserParameters()

@@ -78,8 +78,8 @@ Friend Class AU4x6612
             ' *****************************************************************************
             Dim processName As String = Resources.ApplicationProcessName
             ' CommonTasks receives this variable as Nothing.
-            Dim objForErrorObjects As My.Component.PreInit.AU101 = Nothing
-            My.Component.PreInit.CommonTasks(processName, objForErrorObjects)
+            Dim au101 As My.Component.PreInit.AU101 = Nothing
+            My.Component.PreInit.CommonTasks(processName, au101)
 
             ' *****************************************************************************
             '  Sauvegarde des parametres systéme 

@@ -64,7 +64,7 @@ Friend Class AU4x6617
     Public Overrides Function PreInit() As AssignedUnit.ReadyState
         Dim readyState As AssignedUnit.ReadyState
         Dim sUpperMenuAppName As String
-        Dim App As My.Component.PreInit.AU101 = Nothing
+        Dim au101 As My.Component.PreInit.AU101 = Nothing
         '-- Nouvelle TRACE
         TraceHelp.DebutTrace(Me.GetType.ToString, "PreInit")
 
@@ -81,7 +81,7 @@ Friend Class AU4x6617
             sUpperMenuAppName = Resources.ApplicationProcessName
 
             '-- Fermeture de tous les classeurs qui sont ouvert
-            My.Component.PreInit.CommonTasks(sUpperMenuAppName, App)
+            My.Component.PreInit.CommonTasks(sUpperMenuAppName, au101)
 
             '-- Sauvegarde des paramètres utilisateurs
             userParameters = My.Component.PreInit.SaveUserParameters()

@@ -78,8 +78,8 @@ Friend Class AU4x6701
 
             'Suppression des processus Excel
             Dim processName As String = Resources.ApplicationProcessName
-            Dim isvoid As My.Component.PreInit.AU101 = Nothing
-            Call My.Component.PreInit.CommonTasks(processName, isvoid)
+            Dim au101 As My.Component.PreInit.AU101 = Nothing
+            Call My.Component.PreInit.CommonTasks(processName, au101)
 
             'Sauvegarde des paramètres utilisateur
             userParameters = My.Component.PreInit.SaveUserParameters()

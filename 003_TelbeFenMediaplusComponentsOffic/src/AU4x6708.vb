@@ -54,8 +54,8 @@ Friend Class AU4x6708
 
             ' Tâches préliminaires communes
             Dim appliName As String = Resources.ApplicationProcessName
-            Dim osheet As My.Component.PreInit.AU101 = Nothing
-            My.Component.PreInit.CommonTasks(appliName, osheet)
+            Dim au101 As My.Component.PreInit.AU101 = Nothing
+            My.Component.PreInit.CommonTasks(appliName, au101)
             ' Poursuite du traitement de PreInit
             userParameters = My.Component.PreInit.SaveUserParameters()
 

@@ -90,10 +90,10 @@ Friend Class AU4x6808
             End If
 
             Dim wApplicationProcessName = Resources.ApplicationProcessName
-            Dim userParametersAu101 As My.Component.PreInit.AU101 = Nothing
+            Dim au101 As My.Component.PreInit.AU101 = Nothing
 
             ' Verification of the good environment by the existing AU in the directory
-            My.Component.PreInit.CommonTasks(wApplicationProcessName, userParametersAu101)
+            My.Component.PreInit.CommonTasks(wApplicationProcessName, au101)
 
             ' Save of userParameters
             userParameters = My.Component.PreInit.SaveUserParameters()

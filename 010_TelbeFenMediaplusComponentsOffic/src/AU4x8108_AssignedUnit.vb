@@ -45,9 +45,9 @@ Partial Friend Class AU4x8108
 
 			'set the value for the classeur manager 
 			Dim sheetName As String = Resources.ApplicationProcessName
-			Dim sheet As My.Component.PreInit.AU101 = Nothing
+			Dim au101 As My.Component.PreInit.AU101 = Nothing
 			'call the function to set the language to english before the validation of the assigned unit
-			My.Component.PreInit.CommonTasks(sheetName, sheet)
+			My.Component.PreInit.CommonTasks(sheetName, au101)
 
 			'Save and modify the parameters of the application
 			userParameters = My.Component.PreInit.SaveUserParameters()

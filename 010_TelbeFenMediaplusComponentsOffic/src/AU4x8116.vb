@@ -87,8 +87,8 @@ Class AU4x8116
             'Mise en place du nom de l'application dans le gestionnaire de ressources
             'Par défaut le nom de l'application est le nom du fichier du programme.
             strApplicationProcessName = Me.Resources.ApplicationProcessName
-            Dim obj101_IN As My.Component.PreInit.AU101 = Nothing
-            Call My.Component.PreInit.CommonTasks(strApplicationProcessName, obj101_IN)
+            Dim au101 As My.Component.PreInit.AU101 = Nothing
+            Call My.Component.PreInit.CommonTasks(strApplicationProcessName, au101)
 
             'Sauvegarde des parametres de l'utilisateur
             userParameters = My.Component.PreInit.SaveUserParameters()

@@ -73,8 +73,8 @@ Friend Class AU4x8117
             '''' appliquer les tâches communes du préInit ''''
 
             Dim processName As String = Me.Resources.ApplicationProcessName
-            Dim errorCode As My.Component.PreInit.AU101 = Nothing
-            My.Component.PreInit.CommonTasks(processName, errorCode)
+            Dim au101 As My.Component.PreInit.AU101 = Nothing
+            My.Component.PreInit.CommonTasks(processName, au101)
             ' Kept until TestComplete, which gives these settings back to the user.
             Me.userParameters = My.Component.PreInit.SaveUserParameters()
 

@@ -71,9 +71,9 @@ Friend Class AU4x8119
 
             Dim strNomProcessus As String = Resources.ApplicationProcessName
 
-            Dim oExcel As My.Component.PreInit.AU101 = Nothing
+            Dim au101 As My.Component.PreInit.AU101 = Nothing
 
-            My.Component.PreInit.CommonTasks(strNomProcessus, oExcel)
+            My.Component.PreInit.CommonTasks(strNomProcessus, au101)
             userParameters = My.Component.PreInit.SaveUserParameters()
         Catch myEx As Common.Exceptions.WindowsApplicationException
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")

@@ -87,10 +87,10 @@ Class AU4x8213
 
             'Affectations des variables globales
             Dim appProcessName As String = Resources.ApplicationProcessName
-            Dim windowsForm101 As My.Component.PreInit.AU101 = Nothing
+            Dim au101 As My.Component.PreInit.AU101 = Nothing
 
             ' effectue les traitements communs aux AU de chacun des composants
-            My.Component.PreInit.CommonTasks(appProcessName, windowsForm101)
+            My.Component.PreInit.CommonTasks(appProcessName, au101)
 
             'Enregistre les paramètres actuels de l'utilisateur
             Me.userParameters = My.Component.PreInit.SaveUserParameters()

@@ -68,9 +68,9 @@ Friend Class AU4x8302 : Inherits AssignedUnitModel
 
 			Dim applicationProcessName As String = Resources.ApplicationProcessName
 
-			Dim ext As My.Component.PreInit.AU101 = Nothing
+			Dim au101 As My.Component.PreInit.AU101 = Nothing
 			'Common tasks
-			My.Component.PreInit.CommonTasks(applicationProcessName, ext)
+			My.Component.PreInit.CommonTasks(applicationProcessName, au101)
 
 			'Save user parameters
 			userParameters = My.Component.PreInit.SaveUserParameters()

@@ -94,8 +94,8 @@ Friend Class AU4x8303
             Dim applicationProcessName As String = resources.ApplicationProcessName
 
             'C'est l'AU 1.0.1, en charge de récupérer l'application pour l'utiliser.
-            Dim applicationManager1 As My.Component.PreInit.AU101 = Nothing
-            My.Component.PreInit.CommonTasks(applicationProcessName, applicationManager1)
+            Dim au101 As My.Component.PreInit.AU101 = Nothing
+            My.Component.PreInit.CommonTasks(applicationProcessName, au101)
 
             'Sauvegarder les paramétres Utilisateur
             userParameters = My.Component.PreInit.SaveUserParameters()

@@ -79,8 +79,8 @@ Friend Class AU4x8308
 
             Dim strApplicationProcessName As String = Me.Resources.ApplicationProcessName
 
-            Dim pProgressInfo As My.Component.PreInit.AU101 = Nothing
-            My.Component.PreInit.CommonTasks(strApplicationProcessName, pProgressInfo)
+            Dim au101 As My.Component.PreInit.AU101 = Nothing
+            My.Component.PreInit.CommonTasks(strApplicationProcessName, au101)
 
             Me.userParameters = My.Component.PreInit.SaveUserParameters()
 

@@ -80,8 +80,8 @@ Friend Class AU4x8309
             ' == 2. SPECIFIC TASKS ========================================================================================================================================================================
 
             ' == 2.1. CREATE COMMON TASKS ===============================================================================================================================================================
-            Dim oMissingAU As My.Component.PreInit.AU101 = Nothing
-            My.Component.PreInit.CommonTasks(sApplicationProcessName, oMissingAU)
+            Dim au101 As My.Component.PreInit.AU101 = Nothing
+            My.Component.PreInit.CommonTasks(sApplicationProcessName, au101)
 
             ' == 2.2. SAVE USER PARAMETERS ==============================================================================================================================================================
             userParameters = My.Component.PreInit.SaveUserParameters()

@@ -117,8 +117,8 @@ Friend Class AU4x8406
             '===> Nom de l'application sous UAC
             Dim strApplicationProcessName As String = Me.Resources.ApplicationProcessName
 
-            Dim autoLoadComplement As My.Component.PreInit.AU101 = Nothing
-            My.Component.PreInit.CommonTasks(strApplicationProcessName, autoLoadComplement)
+            Dim au101 As My.Component.PreInit.AU101 = Nothing
+            My.Component.PreInit.CommonTasks(strApplicationProcessName, au101)
 
             ' The learner's settings are captured once, before the exercise starts.
             ' TestComplete restores them after the working file and other files are closed.

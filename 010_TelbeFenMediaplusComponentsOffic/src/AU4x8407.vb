@@ -94,9 +94,9 @@ Friend Class AU4x8407
 
             Dim strapplicationName As String = Resources.ApplicationProcessName
 
-            Dim AU100 As My.Component.PreInit.AU101 = Nothing
+            Dim au101 As My.Component.PreInit.AU101 = Nothing
 
-            My.Component.PreInit.CommonTasks(strapplicationName, AU100)
+            My.Component.PreInit.CommonTasks(strapplicationName, au101)
 
             'Save userparameters
             userParameters = My.Component.PreInit.SaveUserParameters

@@ -78,9 +78,9 @@ Friend Class AU4x8413
             End If
 
             Dim lorProcessName As String = Me.Resources.ApplicationProcessName
-            Dim lorCollection As My.Component.PreInit.AU101 = Nothing
+            Dim au101 As My.Component.PreInit.AU101 = Nothing
 
-            My.Component.PreInit.CommonTasks(lorProcessName, lorCollection)
+            My.Component.PreInit.CommonTasks(lorProcessName, au101)
 
             ' The grade depends on page setup, which needs a printer. The check is repeated in
             ' PreTest because this one does not cover a printer removed after PreInit.

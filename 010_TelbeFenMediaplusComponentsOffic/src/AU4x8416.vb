@@ -138,9 +138,9 @@ Friend Class AU4x8416
             ' Déclarations locales
             Dim psProgId As String = Resources.ApplicationProcessName
             'Chargement du composant ApplicationManager
-            Dim appli As My.Component.PreInit.AU101
+            Dim au101 As My.Component.PreInit.AU101
             'ICI ON ASSIGNE
-            My.Component.PreInit.CommonTasks(psProgId, appli)
+            My.Component.PreInit.CommonTasks(psProgId, au101)
             userParameters = My.Component.PreInit.SaveUserParameters
 
         Catch ex As WindowsApplicationException

@@ -97,8 +97,8 @@ Friend Class AU4x8419
             ' Uniquement pour les templates de type 8x
             ' Gérer la fermeture/sauvegarde/ouverture du fichier source / document actif
             Dim applicationProcessName As String = Resources.ApplicationProcessName
-            Dim iApp As My.Component.PreInit.AU101 = Nothing
-            My.Component.PreInit.CommonTasks(applicationProcessName, iApp)
+            Dim au101 As My.Component.PreInit.AU101 = Nothing
+            My.Component.PreInit.CommonTasks(applicationProcessName, au101)
 
             ' Sauvegarder les paramètres de 'VBA' et les réinitialiser.
             userParameters = My.Component.PreInit.SaveUserParameters()

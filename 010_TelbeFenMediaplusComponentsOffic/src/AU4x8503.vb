@@ -91,9 +91,9 @@ Friend Class AU4x8503
 
             Dim processName As String = Resources.ApplicationProcessName
 
-            Dim xlApp As My.Component.PreInit.AU101 = Nothing
+            Dim au101 As My.Component.PreInit.AU101 = Nothing
 
-            My.Component.PreInit.CommonTasks(processName, xlApp)
+            My.Component.PreInit.CommonTasks(processName, au101)
 
             ' These settings are restored in TestComplete. If the version check above returns
             ' early, this line never runs and userParameters stays Nothing.

@@ -66,9 +66,9 @@ Class AU4x8507
             End If
             'Recherche l'application indiquée dans la configuration (AU101) par son nom, et la stocke dans la méthode commune
             Dim strAppliName As String = Me.Resources.ApplicationProcessName
-            Dim cdcAU As My.Component.PreInit.AU101 = Nothing
+            Dim au101 As My.Component.PreInit.AU101 = Nothing
 
-            My.Component.PreInit.CommonTasks(strAppliName, cdcAU)
+            My.Component.PreInit.CommonTasks(strAppliName, au101)
 
             'Sauvegarde de paramètres utilisateur
             userParameters = My.Component.PreInit.SaveUserParameters

@@ -105,9 +105,9 @@ Class AU4x8613
 
             'We create the exercice Microsoft office Excel
             Dim processName As String = Resources.ApplicationProcessName
-            Dim application As My.Component.PreInit.AU101 = Nothing
+            Dim au101 As My.Component.PreInit.AU101 = Nothing
 
-            My.Component.PreInit.CommonTasks(processName, application)
+            My.Component.PreInit.CommonTasks(processName, au101)
 
             ' Captured before InitComplete changes PivotTableSelection. TestComplete restores from
             ' this snapshot.

@@ -62,8 +62,8 @@ Friend Class AU4x8615
 
             ' La procédure EGS Component est mutualisée via un partagé regroupant les fonctionnalités communes.
             Dim processName As String = Resources.ApplicationProcessName
-            Dim clse100 As My.Component.PreInit.AU101 = Nothing
-            My.Component.PreInit.CommonTasks(processName, clse100)
+            Dim au101 As My.Component.PreInit.AU101 = Nothing
+            My.Component.PreInit.CommonTasks(processName, au101)
 
             ' Query for "pre" user parameters;
             userParameters = My.Component.PreInit.SaveUserParameters()

@@ -60,7 +60,7 @@ Friend Class AU4x8704
 
         Dim res As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
         Dim nameApplication As String
-        Dim renameFunctions As My.Component.PreInit.AU101 = Nothing
+        Dim au101 As My.Component.PreInit.AU101 = Nothing
         Try
 
             res = My.Component.PreInit.IsValidApplication(Resources)
@@ -79,7 +79,7 @@ Friend Class AU4x8704
             '----------------------------------------------
             'Appel de la méthode CommonTasks du composant PreInit
             '----------------------------------------------
-            My.Component.PreInit.CommonTasks(nameApplication, renameFunctions)
+            My.Component.PreInit.CommonTasks(nameApplication, au101)
 
             '----------------------------------------------
             'Appel de la méthode SaveUserParameters() du composant PreInit

@@ -109,8 +109,8 @@ Friend Class AU4x8705
             End If
 
             Dim strAu1010 As String = Me.Resources.ApplicationProcessName
-            Dim odtAu1010 As My.Component.PreInit.AU101 = Nothing
-            My.Component.PreInit.CommonTasks(strAu1010, odtAu1010)
+            Dim au101 As My.Component.PreInit.AU101 = Nothing
+            My.Component.PreInit.CommonTasks(strAu1010, au101)
 
             ' Saved here and handed back in TestComplete by RestoreUserParameters, so it must
             ' be captured before the exercise changes anything.

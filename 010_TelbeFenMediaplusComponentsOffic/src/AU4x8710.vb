@@ -93,9 +93,9 @@ Friend Class AU4x8710
 
             Dim applicationProcessName As String = Me.Resources.ApplicationProcessName
 
-            Dim openQuitOrShowDialogRS As My.Component.PreInit.AU101 = Nothing
+            Dim au101 As My.Component.PreInit.AU101 = Nothing
 
-            My.Component.PreInit.CommonTasks(applicationProcessName, openQuitOrShowDialogRS)
+            My.Component.PreInit.CommonTasks(applicationProcessName, au101)
 
             'Save in memory user parameters
             Me.userParameters = My.Component.PreInit.SaveUserParameters()

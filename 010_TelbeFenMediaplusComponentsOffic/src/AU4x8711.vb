@@ -48,10 +48,10 @@ Friend Class AU4x8711
             Dim strApplicationProcessName As String = Me.Resources.ApplicationProcessName
 
             'Initiate 101
-            Dim objService As My.Component.PreInit.AU101 = Nothing
+            Dim au101 As My.Component.PreInit.AU101 = Nothing
 
             'Initiate Common Tasks
-            My.Component.PreInit.CommonTasks(strApplicationProcessName, objService)
+            My.Component.PreInit.CommonTasks(strApplicationProcessName, au101)
 
             'Get User Parameters
             userParameters = My.Component.PreInit.SaveUserParameters()

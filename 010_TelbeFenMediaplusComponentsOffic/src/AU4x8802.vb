@@ -87,10 +87,10 @@ Friend Class AU4x8802
             ' Récupération du nom du process
             Dim ApplicationProcessName As String = Me.Resources.ApplicationProcessName
 
-            Dim sheetAppearence As My.Component.PreInit.AU101 = Nothing
+            Dim au101 As My.Component.PreInit.AU101 = Nothing
 
             'PreInit
-            My.Component.PreInit.CommonTasks(ApplicationProcessName, sheetAppearence)
+            My.Component.PreInit.CommonTasks(ApplicationProcessName, au101)
 
             ' Sauvegarde des paramétres utilisateurs du classeur à utiliser
             Me.userParameters = My.Component.PreInit.SaveUserParameters()

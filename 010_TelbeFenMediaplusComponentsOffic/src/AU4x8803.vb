@@ -93,8 +93,8 @@ Friend Class AU4x8803
 
 #Region "CommonTasks Traitement non spécifique à une unité d'activité"
             'Récupérer les commandes menu 
-            Dim activities As My.Component.PreInit.AU101 = Nothing
-            My.Component.PreInit.CommonTasks(processName, activities)
+            Dim au101 As My.Component.PreInit.AU101 = Nothing
+            My.Component.PreInit.CommonTasks(processName, au101)
 #End Region
 
 

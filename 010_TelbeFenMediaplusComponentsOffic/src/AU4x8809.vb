@@ -58,8 +58,8 @@ Friend Class AU4x8809
                 Return versionResult
             End If
             Dim processName As String = Resources.ApplicationProcessName
-            Dim versionForm As My.Component.PreInit.AU101 = Nothing
-            My.Component.PreInit.CommonTasks(processName, versionForm)
+            Dim au101 As My.Component.PreInit.AU101 = Nothing
+            My.Component.PreInit.CommonTasks(processName, au101)
 
             ' These settings are saved only after the version check has passed; an early
             ' return above leaves userParameters as Nothing.

@@ -89,10 +89,10 @@ Class AU4x8818
                 Return appState
             End If
             Dim processOfficeName As String = Resources.ApplicationProcessName
-            Dim shortcut As My.Component.PreInit.AU101 = Nothing
+            Dim au101 As My.Component.PreInit.AU101 = Nothing
 
             ' Traitement commun : accesseur
-            My.Component.PreInit.CommonTasks(processOfficeName, shortcut)
+            My.Component.PreInit.CommonTasks(processOfficeName, au101)
 
             ' Fait des sauvegardes des paramétres utilisateur
             userParameters = My.Component.PreInit.SaveUserParameters()

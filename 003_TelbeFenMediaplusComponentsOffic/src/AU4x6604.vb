@@ -385,15 +385,15 @@ Friend Class AU4x6604
             ' wrapped as PreTest_Error. A table with its header row hidden is rejected with
             ' General_Message_D.
             If Not ws.ListObjects(1).ShowHeaders Then
-                Dim Ogenl1 As New Client.Plugin.Base.V1.Forms.MessageBoxContent
-                With Ogenl1
+                Dim oMessageBoxContent As New Client.Plugin.Base.V1.Forms.MessageBoxContent
+                With oMessageBoxContent
                     .Title = Resources.GetStringValue("MessageBox_Title_Warning")
                     .Message = Resources.GetStringValue("General_Message_D")
                     .Buttons = System.Windows.Forms.MessageBoxButtons.OK
                     .Icon = System.Windows.Forms.MessageBoxIcon.Warning
                 End With
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ko, Ogenl1)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ko, oMessageBoxContent)
             End If
 
 
@@ -401,15 +401,15 @@ Friend Class AU4x6604
             ' row 92 and row 500 blocks the test with the General_Message_D warning. Values past
             ' row 500 are not seen.
             If ws.Range("D500").End(XlDirection.xlUp).Row > 91 Then
-                Dim Ogenl As New Client.Plugin.Base.V1.Forms.MessageBoxContent
-                With Ogenl
+                Dim oMessageBoxContent As New Client.Plugin.Base.V1.Forms.MessageBoxContent
+                With oMessageBoxContent
                     .Title = Resources.GetStringValue("MessageBox_Title_Warning")
                     .Message = Resources.GetStringValue("General_Message_D")
                     .Buttons = System.Windows.Forms.MessageBoxButtons.OK
                     .Icon = System.Windows.Forms.MessageBoxIcon.Warning
                 End With
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
-                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ko, Ogenl)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ko, oMessageBoxContent)
             End If
 
             ' The table count is checked only after ListObjects(1) has already been read above.

@@ -521,14 +521,14 @@ Public Overrides Function TestComplete() As AssignedUnit.ReadyState
             ' Only an Error state from CommonTasks closes the folder files before
             ' returning; any other non-Ready state returns with the files left open.
             If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
-                Dim cafe As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(
+                Dim closeState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(
                     Paths(Me.Resources),
                     Paths.TemplateFolder(Resources),
                     Me.Resources
                     )
-                If cafe.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     FinTrace(Me.GetType.ToString, "TestComplete")
-                    Return cafe
+                    Return closeState
                 End If
             End If
             FinTrace(Me.GetType.ToString, "TestComplete")

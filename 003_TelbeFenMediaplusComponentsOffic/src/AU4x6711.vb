@@ -453,18 +453,18 @@ Friend Class AU4x6711
 	''' <summary>Post-test de la classe étudiant.</summary>
 	Public Overrides Function TestComplete() As ReadyState
 
-		Dim totorValOK As ReadyState
+		Dim currentState As ReadyState
 		Dim closeState As ReadyState
 		TraceHelp.DebutTrace(Me.GetType().ToString(), "TestComplete")
 		Try
 
-			totorValOK = My.Component.TestComplete.CommonTasks(Me.Resources)
+			currentState = My.Component.TestComplete.CommonTasks(Me.Resources)
 
-			If totorValOK.ReadyState <> ReadyState.EnuReadyState.Ok Then
+			If currentState.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				' Only a NOK state closes the files in the working folders before returning. A
 				' failure of that close takes priority over the NOK state, and other non-OK
 				' states return with the files left open.
-				If totorValOK.ReadyState = ReadyState.EnuReadyState.None Then
+				If currentState.ReadyState = ReadyState.EnuReadyState.None Then
 					closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
 					If closeState.ReadyState <> ReadyState.EnuReadyState.Ok Then
 						TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
@@ -472,34 +472,34 @@ Friend Class AU4x6711
 					End If
 				End If
 				TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
-				Return totorValOK
+				Return currentState
 			End If
 
 			'on vérifie si la cellule est en mode d'édition
-			totorValOK = My.Component.PreTest.IsInEditMode(Me.Resources)
-			If totorValOK.ReadyState <> ReadyState.EnuReadyState.Ok Then
+			currentState = My.Component.PreTest.IsInEditMode(Me.Resources)
+			If currentState.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
-				Return totorValOK
+				Return currentState
 			End If
 
 			' The working file is closed before the other files and before the user settings
 			' are restored, so the restore runs with the graded workbook gone.
 			My.Component.TestComplete.CloseWorkingFile(Resources, 1, True)
 
-			totorValOK = My.Component.TestComplete.CloseOtherFiles(Resources)
-			If totorValOK.ReadyState <> ReadyState.EnuReadyState.Ok Then
+			currentState = My.Component.TestComplete.CloseOtherFiles(Resources)
+			If currentState.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
-				Return totorValOK
+				Return currentState
 			End If
 
 			' The settings are restored before the final folder cleanup, so an error during
 			' the cleanup still leaves them restored.
 			My.Component.TestComplete.RestoreUserParameters(userParameters)
 
-			totorValOK = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-			If totorValOK.ReadyState <> ReadyState.EnuReadyState.Ok Then
+			currentState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
+			If currentState.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
-				Return totorValOK
+				Return currentState
 			End If
 
 		Catch objEx As WindowsApplicationException

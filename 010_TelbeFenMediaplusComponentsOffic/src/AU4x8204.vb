@@ -652,12 +652,12 @@ Friend Class AU4x8204
         Dim oRange5 As Interop.Excel.Range = Nothing
         Dim oRange6 As Interop.Excel.Range = Nothing
         Dim oRange7 As Interop.Excel.Range = Nothing
-        Dim ortg8 As Interop.Excel.Range = Nothing
+        Dim oRange8 As Interop.Excel.Range = Nothing
 
         ' Trace Info 
         TraceHelp.DebutTrace(Me.GetType().ToString(), "NoDeletedCells")
         Try
-            Dim ortg As Interop.Excel.Range = oSheet.Range("E13")
+            Dim oRangeE13 As Interop.Excel.Range = oSheet.Range("E13")
 
             oRange1 = oSheet.Range("L11")
             oRange2 = oSheet.Range("F5")
@@ -668,13 +668,13 @@ Friend Class AU4x8204
             oRange6 = oSheet.Range("C45")
             oRange7 = oSheet.Range("D45")
 
-            ortg8 = oSheet.Range("Z1")
+            oRange8 = oSheet.Range("Z1")
 
             ' Returns True only when all nine notes still read Comment_General at their original
             ' addresses, meaning nothing was deleted. NoteText returns an empty string for a cell
             ' without a note, so any moved or removed note breaks the match. Z5 is not among these
             ' cells.
-            If ortg.NoteText() = Resources.GetStringValue("Comment_General") And _
+            If oRangeE13.NoteText() = Resources.GetStringValue("Comment_General") And _
                 oRange1.NoteText() = Resources.GetStringValue("Comment_General") And _
                 oRange2.NoteText() = Resources.GetStringValue("Comment_General") And _
                 oRange3.NoteText() = Resources.GetStringValue("Comment_General") And _
@@ -682,7 +682,7 @@ Friend Class AU4x8204
                 oRange5.NoteText() = Resources.GetStringValue("Comment_General") And _
                 oRange6.NoteText() = Resources.GetStringValue("Comment_General") And _
                 oRange7.NoteText() = Resources.GetStringValue("Comment_General") And _
-                ortg8.NoteText() = Resources.GetStringValue("Comment_General") Then
+                oRange8.NoteText() = Resources.GetStringValue("Comment_General") Then
                 ' Trace Info 
                 TraceHelp.FinTrace(Me.GetType().ToString(), "NoDeletedCells", "True")
                 Return True
@@ -707,7 +707,7 @@ Friend Class AU4x8204
             oRange5 = Nothing
             oRange6 = Nothing
             oRange7 = Nothing
-            ortg8 = Nothing
+            oRange8 = Nothing
         End Try
         ' Trace Info 
         TraceHelp.FinTrace(Me.GetType().ToString(), "NoDeletedCells", "False")
@@ -722,7 +722,7 @@ Friend Class AU4x8204
         ' Trace Info 
         TraceHelp.DebutTrace(Me.GetType().ToString(), "NoDeletedAllCells")
         Try
-            Dim ortg As Interop.Excel.Range = oSheet.Range("E13")
+            Dim oRangeE13 As Interop.Excel.Range = oSheet.Range("E13")
 
             oRange1 = oSheet.Range("A45")
             oRange2 = oSheet.Range("B45")
@@ -731,7 +731,7 @@ Friend Class AU4x8204
 
             ' With Or, a single note still at E13 or anywhere in A45:D45 is enough to report that
             ' not every required cell was deleted.
-            If ortg.NoteText() = Resources.GetStringValue("Comment_General") Or _
+            If oRangeE13.NoteText() = Resources.GetStringValue("Comment_General") Or _
                 oRange1.NoteText() = Resources.GetStringValue("Comment_General") Or _
                 oRange2.NoteText() = Resources.GetStringValue("Comment_General") Or _
                 oRange3.NoteText() = Resources.GetStringValue("Comment_General") Or _

@@ -155,7 +155,7 @@ Friend Class AU4x8206
 #Region " InitComplete "
     Public Overrides Function InitComplete() As AssignedUnit.ReadyState
         Dim ws As Microsoft.Office.Interop.Excel.Worksheet = Nothing
-        Dim beNaiRange As Microsoft.Office.Interop.Excel.Range = Nothing
+        Dim jalralorRange As Microsoft.Office.Interop.Excel.Range = Nothing
         Dim wb As Microsoft.Office.Interop.Excel.Workbook = Nothing
 
         Tools.TraceHelp.DebutTrace(Me.GetType.ToString, "InitComplete")
@@ -187,10 +187,10 @@ Friend Class AU4x8206
 
             ' Nom de plage
             ws = CType(My.Component.ApplicationManager.Application.ActiveWorkbook.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet)
-            beNaiRange = ws.Range("G9:G10")
+            jalralorRange = ws.Range("G9:G10")
             ' The third argument hides the name from the learner. The text "JALRALOR" must
             ' match the literal searched for in checkRangeName.
-            My.Component.ApplicationManager.Application.ActiveWorkbook.Names.Add("JALRALOR", beNaiRange, False)
+            My.Component.ApplicationManager.Application.ActiveWorkbook.Names.Add("JALRALOR", jalralorRange, False)
 
             With workbookManager.CellsReferenceText
                 ' These texts are the baseline PreTest compares G9 and G10 against. An empty
@@ -227,7 +227,7 @@ Friend Class AU4x8206
 
         Finally
             ws = Nothing
-            beNaiRange = Nothing
+            jalralorRange = Nothing
             wb = Nothing
         End Try
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")

@@ -108,9 +108,9 @@ Friend Class AU4x8705
                 Return validApplication
             End If
 
-            Dim strAu1010 As String = Me.Resources.ApplicationProcessName
+            Dim strApplicationProcessName As String = Me.Resources.ApplicationProcessName
             Dim au101 As My.Component.PreInit.AU101 = Nothing
-            My.Component.PreInit.CommonTasks(strAu1010, au101)
+            My.Component.PreInit.CommonTasks(strApplicationProcessName, au101)
 
             ' Saved here and handed back in TestComplete by RestoreUserParameters, so it must
             ' be captured before the exercise changes anything.

@@ -18,8 +18,8 @@ Friend Class AU4x8709
 #Region "Proprietées"
     Public Overrides ReadOnly Property Guid() As Guid
         Get
-            Dim IdOfv8716 As Guid
-            Return IdOfv8716
+            Dim emptyGuid As Guid
+            Return emptyGuid
         End Get
     End Property
 

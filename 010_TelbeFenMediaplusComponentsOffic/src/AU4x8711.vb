@@ -329,7 +329,7 @@ Friend Class AU4x8711
         Dim excelworksheet As Microsoft.Office.Interop.Excel.Worksheet = Nothing 'Handle the Worksheet
         Dim excelRangeA7 As Microsoft.Office.Interop.Excel.Range = Nothing 'Handle the Range A7
         Dim excelRangetmp As String = String.Empty
-        Dim excelRangeExcelRangeH4 As Microsoft.Office.Interop.Excel.Range = Nothing 'Handle the Range H4
+        Dim excelRangeH4 As Microsoft.Office.Interop.Excel.Range = Nothing 'Handle the Range H4
         Dim excelRangeSource As Microsoft.Office.Interop.Excel.Range = Nothing 'Handle the Range B8
         Dim excelRangeDestination As Microsoft.Office.Interop.Excel.Range = Nothing 'Handle the Range B8:I17
         Dim commonTools As New Tools.Common 'allows access to common tools
@@ -349,7 +349,7 @@ Friend Class AU4x8711
             'Cell Interface in rang A7
             excelRangeA7 = excelworksheet.Range("A7")
             'Cell H4
-            excelRangeExcelRangeH4 = excelworksheet.Range("H4")
+            excelRangeH4 = excelworksheet.Range("H4")
             'Range destination
             excelRangeDestination = excelworksheet.Range("B8:I17")
 
@@ -376,7 +376,7 @@ Friend Class AU4x8711
             ' A7 passes if its cleaned text equals "=H4", or equals H4's own formula, which is
             ' compared as stored, without uppercasing or removing "$". Example: "=$h$4"
             ' becomes "=$H$4", then "=H4", and is accepted.
-            If excelRangetmp <> excelRangeExcelRangeH4.Formula.ToString And excelRangetmp <> "=H4" Then
+            If excelRangetmp <> excelRangeH4.Formula.ToString And excelRangetmp <> "=H4" Then
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_C")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_C")
@@ -452,7 +452,7 @@ Friend Class AU4x8711
         Finally
             excelworksheet = Nothing
             excelRangeA7 = Nothing
-            excelRangeExcelRangeH4 = Nothing
+            excelRangeH4 = Nothing
             excelRangeSource = Nothing
             excelRangeDestination = Nothing
             commonTools = Nothing

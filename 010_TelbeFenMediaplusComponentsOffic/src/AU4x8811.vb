@@ -75,11 +75,11 @@ Friend Class AU4x8811
             TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
             Throw
         Catch ex As Exception
-            Dim errAU101 As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
-            errAU101.ErrorNumber = enuExceptionNumber.AU4x8811_PreInit_Error
-            Trace.TraceError("Error : " & errAU101.ToString)
+            Dim newEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x8811_PreInit_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
-            Throw errAU101
+            Throw newEx
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
         ' The base PreInit runs only after this class's own setup has succeeded.
@@ -138,11 +138,11 @@ Friend Class AU4x8811
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
             Throw
         Catch ex As Exception
-            Dim errAU101 As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            errAU101.ErrorNumber = enuExceptionNumber.AU4x8811_Init_Error
-            Trace.TraceError("Error : " & errAU101.ToString)
+            Dim newEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x8811_Init_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
-            Throw errAU101
+            Throw newEx
         Finally
             ' Cleared in Finally so the reference is dropped on success and on error alike.
             sourceFile1 = Nothing
@@ -215,11 +215,11 @@ Friend Class AU4x8811
             TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
             Throw
         Catch ex As Exception
-            Dim errAU101 As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            errAU101.ErrorNumber = enuExceptionNumber.AU4x8811_InitComplete_Error
-            Trace.TraceError("Error : " & errAU101.ToString)
+            Dim newEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x8811_InitComplete_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
-            Throw errAU101
+            Throw newEx
         Finally
             ' Only the local reference is cleared; the workbook stays open in Excel.
             objWorkbook = Nothing
@@ -344,11 +344,11 @@ Friend Class AU4x8811
             TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw
         Catch ex As Exception
-            Dim errAU101 As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
-            errAU101.ErrorNumber = enuExceptionNumber.AU4x8811_PreTest_Error
-            Trace.TraceError("Error : " & errAU101.ToString)
+            Dim newEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x8811_PreTest_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
-            Throw errAU101
+            Throw newEx
         Finally
             objWorkbook = Nothing
         End Try
@@ -398,11 +398,11 @@ Friend Class AU4x8811
             TraceHelp.FinTrace(Me.GetType.ToString, "Test")
             Throw
         Catch ex As Exception
-            Dim errAU101 As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
-            errAU101.ErrorNumber = enuExceptionNumber.AU4x8811_Test_Error
-            Trace.TraceError("Error : " & errAU101.ToString)
+            Dim newEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x8811_Test_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "Test")
-            Throw errAU101
+            Throw newEx
         Finally
             xlsSheet = Nothing
             xlsRange = Nothing
@@ -486,11 +486,11 @@ Friend Class AU4x8811
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw
         Catch ex As Exception
-            Dim errAU101 As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
-            errAU101.ErrorNumber = enuExceptionNumber.AU4x8811_TestComplete_Error
-            Trace.TraceError("Error : " & errAU101.ToString)
+            Dim newEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x8811_TestComplete_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-            Throw errAU101
+            Throw newEx
         Finally
             ' This runs even when closing fails or throws, so InitComplete, PreTest or
             ' TestComplete cannot use workbookManager again on this instance afterwards.
@@ -523,11 +523,11 @@ Friend Class AU4x8811
             TraceHelp.FinTrace(Me.GetType().ToString(), "IsLockedCell")
             Throw
         Catch ex As Exception
-            Dim errAU101 As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue la vérification de la fonction IsLockedCell du point : " & Me.GetType().ToString, ex)
-            errAU101.ErrorNumber = enuExceptionNumber.AU4x8811_IsLockedCell_Error
-            Trace.TraceError("Error : " & errAU101.ToString)
+            Dim newEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue la vérification de la fonction IsLockedCell du point : " & Me.GetType().ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x8811_IsLockedCell_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType().ToString(), "IsLockedCell")
-            Throw errAU101
+            Throw newEx
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "IsLockedCell", "False")
         ' Nothing converts to False for a Boolean, so reaching this line means every cell in the
@@ -564,11 +564,11 @@ Friend Class AU4x8811
             TraceHelp.FinTrace(Me.GetType().ToString(), "IsUnlockedOthersCells")
             Throw
         Catch ex As Exception
-            Dim errAU101 As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue la vérification de la fonction IsUnlockedOthersCells du point : " & Me.GetType().ToString, ex)
-            errAU101.ErrorNumber = enuExceptionNumber.AU4x8811_IsUnlockedOthersCells_Error
-            Trace.TraceError("Error : " & errAU101.ToString)
+            Dim newEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue la vérification de la fonction IsUnlockedOthersCells du point : " & Me.GetType().ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x8811_IsUnlockedOthersCells_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType().ToString(), "IsUnlockedOthersCells")
-            Throw errAU101
+            Throw newEx
         Finally
             range = Nothing
         End Try

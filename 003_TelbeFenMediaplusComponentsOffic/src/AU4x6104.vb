@@ -180,13 +180,13 @@ Friend Class AU4x6104
             copyFolderInfos.SourceFolder = Paths.SourceFilePath
             copyFolderInfos.DestinationFolder = Paths(Resources)
 
-            copyFileInfos = New FileInfos(CType(resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_SourceName_1"), CType(resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            copyFileInfos = New FileInfos(resources.GetStringValue("File_SourceName_1"), resources.GetStringValue("File_DestinationName_1"))
             copyFolderInfos.FileInfosList.Add(copyFileInfos)
             FileSystem.FileCopy(copyFolderInfos)
 
             ' Opens the copy through the resource key File_DestinationName_1. PreTest finds
             ' the workbook again through the same key, so both places must use one key.
-            wb = My.Component.ApplicationManager.Application.Workbooks.Open(Paths.WorkingFile(Resources, CType(resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1")))
+            wb = My.Component.ApplicationManager.Application.Workbooks.Open(Paths.WorkingFile(Resources, resources.GetStringValue("File_DestinationName_1")))
             wb.Activate()
 
             If wb IsNot Nothing Then My.Component.ApplicationManager.Application.ActiveWindow.WindowState = O.Excel.XlWindowState.xlMaximized
@@ -333,7 +333,7 @@ Friend Class AU4x6104
             End If
 
             'Recupère l'objet workbook avec WorkingFile physique, nom dans le resx
-            pret = My.Component.PreTest.GetWorkBook(resources, workbook, Paths.WorkingFile(resources, CType(resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1")), Paths)
+            pret = My.Component.PreTest.GetWorkBook(resources, workbook, Paths.WorkingFile(resources, resources.GetStringValue("File_DestinationName_1")), Paths)
             If pret.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 'Trace
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
@@ -342,7 +342,7 @@ Friend Class AU4x6104
 
 
             'Le WorkingFile est-il ouvert et visible ?
-            pret = My.Component.PreTest.IsWorkBookHide(resources, CType(resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            pret = My.Component.PreTest.IsWorkBookHide(resources, resources.GetStringValue("File_DestinationName_1"))
             If pret.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 'Trace
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
@@ -457,7 +457,7 @@ Friend Class AU4x6104
             End If
 
             'Contrôle du contenu de la cellule A11 
-            If Not CheckCellContent(result, worksheet, "A11", CType(resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_ValueA11"), response) Then
+            If Not CheckCellContent(result, worksheet, "A11", resources.GetStringValue("Var_ValueA11"), response) Then
                 'Trace
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "CheckCellContent A11")
                 Return New ReadyState(ReadyState.EnuReadyState.Ok)
@@ -541,7 +541,7 @@ Friend Class AU4x6104
             If common.IsXLCVErr(c3Cell) Then
 
                 result.Score = 0
-                result.Message = CType(resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_H").Replace("#1", "C3")
+                result.Message = resources.GetStringValue("Html_Response_H").Replace("#1", "C3")
 
                 'Trace
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "CheckC3Content", "False - Html_Response_H")
@@ -555,7 +555,7 @@ Friend Class AU4x6104
                 ' Reached when C3 is empty (Value is Nothing) or holds something Excel did not
                 ' store as a date, such as text or a plain number.
                 result.Score = 0
-                result.Message = CType(resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_A")
+                result.Message = resources.GetStringValue("Html_Response_A")
 
                 'Trace
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "CheckC3Content", "False - Html_Response_A")
@@ -572,7 +572,7 @@ Friend Class AU4x6104
             If c3Cell.Value.ToString <> testCell.Value.ToString Or Not c3Cell.NumberFormatLocal.Equals(testCell.NumberFormatLocal) Then
 
                 result.Score = 0
-                result.Message = CType(resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_B")
+                result.Message = resources.GetStringValue("Html_Response_B")
 
                 'Trace
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "CheckC3Content", "False - Html_Response_B")
@@ -634,13 +634,13 @@ Friend Class AU4x6104
             Select Case cellRef
 
                 Case "A11"
-                    response = CType(resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_C")
+                    response = resources.GetStringValue("Html_Response_C")
 
                 Case "E4"
-                    response = CType(resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_D")
+                    response = resources.GetStringValue("Html_Response_D")
 
                 Case "B10"
-                    response = CType(resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_E")
+                    response = resources.GetStringValue("Html_Response_E")
 
             End Select
 
@@ -661,7 +661,7 @@ Friend Class AU4x6104
             If common.IsXLCVErr(cell) Then
 
                 ' Replaces the default with message H, naming the cell.
-                response = CType(resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_H").Replace("#1", cellRef)
+                response = resources.GetStringValue("Html_Response_H").Replace("#1", cellRef)
 
                 result.Score = 0
                 result.Message = response
@@ -679,7 +679,7 @@ Friend Class AU4x6104
                 ' Catches an answer that is right except for surrounding spaces. For example,
                 ' " 1326 " trimmed equals "1326", but untrimmed it does not, so message F is
                 ' used.
-                response = CType(resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_F").Replace("#1", cellRef)
+                response = resources.GetStringValue("Html_Response_F").Replace("#1", cellRef)
 
                 result.Score = 0
                 result.Message = response
@@ -702,7 +702,7 @@ Friend Class AU4x6104
                 ' yet its Value text is "1326.4", so message G is used.
                 If cell.Text.ToString.ToLower.Contains(cellValue.ToLower) And cell.Value.ToString.ToLower <> cellValue.ToLower Then
 
-                    response = CType(resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_G").Replace("#1", cellRef)
+                    response = resources.GetStringValue("Html_Response_G").Replace("#1", cellRef)
 
                     result.Score = 0
                     result.Message = response

@@ -142,7 +142,7 @@ Friend Class AU4x6116
 
             folderInfos.DestinationFolder = Paths.WorkingFolder(Resources)
 
-            fileInfos = New Client.Plugin.Base.Component.FileInfos(CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_SourceName_1"), CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            fileInfos = New Client.Plugin.Base.Component.FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
 
             folderInfos.FileInfosList.Add(fileInfos)
             ' The copy has to finish before the Open below, which opens the destination name
@@ -150,7 +150,7 @@ Friend Class AU4x6116
             Client.Plugin.Base.Component.FileSystem.FileCopy(folderInfos)
 
             'Ouverture du fichier dans le dossier activité de l'ULP
-            workBook = My.Component.ApplicationManager.Application.Workbooks.Open(Paths.WorkingFile(Resources, CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1")))
+            workBook = My.Component.ApplicationManager.Application.Workbooks.Open(Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")))
             ' Activating the copy makes it the ActiveWorkbook that InitComplete and Test read. It
             ' also makes ActiveWindow below belong to this workbook.
             workBook.Activate()
@@ -280,14 +280,14 @@ Friend Class AU4x6116
 
             'Test si le fichier existe dans le répertoire de l'ULP
             'Récupération du classeur
-            state = My.Component.PreTest.GetWorkBook(Me.Resources, currentWorkbook, Paths.WorkingFile(Me.Resources, CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1")), Paths)
+            state = My.Component.PreTest.GetWorkBook(Me.Resources, currentWorkbook, Paths.WorkingFile(Me.Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
             If Not state.ReadyState = ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return state
             End If
 
             'Test si le fichier est masqué
-            state = My.Component.PreTest.IsWorkBookHide(Me.Resources, CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            state = My.Component.PreTest.IsWorkBookHide(Me.Resources, Resources.GetStringValue("File_DestinationName_1"))
             If Not state.ReadyState = ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return state
@@ -401,31 +401,31 @@ Friend Class AU4x6116
             ' the learner a grading message.
             If currentRange.Font.Bold Is System.DBNull.Value Or currentRange.Font.Italic Is System.DBNull.Value Then
                 result.Score = 0
-                result.Message = CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_A")
+                result.Message = Resources.GetStringValue("Html_Response_A")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_A")
 
                 Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             ElseIf Not CType(currentRange.Font.Bold, Boolean) Or Not CType(currentRange.Font.Italic, Boolean) Then
                 result.Score = 0
-                result.Message = CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_B")
+                result.Message = Resources.GetStringValue("Html_Response_B")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_B")
 
                 Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             ElseIf currentRange.Font.Color Is System.DBNull.Value Then
                 result.Score = 0
-                result.Message = CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_C")
+                result.Message = Resources.GetStringValue("Html_Response_C")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_C")
 
                 Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             ElseIf currentRange.Font.Color.ToString <> "6369029" Then
                 result.Score = 0
-                result.Message = CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_D")
+                result.Message = Resources.GetStringValue("Html_Response_D")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_D")
 
                 Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             ElseIf Me.ModifyAttributes(currentWorksheet, New String() {"B1", "A2"}) OrElse Me.ModifyColor(currentWorksheet, New String() {"B1", "A2"}) Then
                 result.Score = 0
-                result.Message = CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_E")
+                result.Message = Resources.GetStringValue("Html_Response_E")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_E")
 
                 Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)

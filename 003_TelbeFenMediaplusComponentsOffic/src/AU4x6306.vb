@@ -151,14 +151,14 @@ Friend Class AU4x6306
             fileInfosList.SourceFolder = Paths.SourceFilePath
             ' The indexed Paths property gives the destination folder of the working files.
             fileInfosList.DestinationFolder = CType(Paths(CType(Resources, V1.ResourceManager)), String)
-            fileInfo = New TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileInfos(CType(Resources, V1.ResourceManager).GetStringValue("File_SourceName_1"), CType(Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            fileInfo = New TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
             fileInfosList.FileInfosList.Add(fileInfo)
             ' The template must be copied before the working file is opened from the
             ' destination folder.
             Client.Plugin.Base.Component.FileSystem.FileCopy(fileInfosList)
 
             'Ouvrir le fichier de travail
-            objWorkbook = My.Component.ApplicationManager.Application.Workbooks.Open(CType(Paths.WorkingFile(Resources, CType(Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1")), String))
+            objWorkbook = My.Component.ApplicationManager.Application.Workbooks.Open(CType(Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), String))
             objWorkbook.Activate()
 
             If objWorkbook IsNot Nothing Then
@@ -345,7 +345,7 @@ Friend Class AU4x6306
             End If
 
             ' Récupérer le classeur
-            readyState = My.Component.PreTest.GetWorkBook(Resources, objWorkbook, Paths.WorkingFile(Resources, CType(Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1")), Paths)
+            readyState = My.Component.PreTest.GetWorkBook(Resources, objWorkbook, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
             If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'tracer la fin de la méthode
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
@@ -353,7 +353,7 @@ Friend Class AU4x6306
             End If
 
             'Vérifier si le classeur est caché
-            readyState = My.Component.PreTest.IsWorkBookHide(Resources, CType(Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            readyState = My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
             If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'tracer la fin de la méthode
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
@@ -451,8 +451,8 @@ Friend Class AU4x6306
                 Dim incorrectActionMsg As New MessageBoxContent()
 
                 With incorrectActionMsg
-                    .Title = CType(Resources, V1.ResourceManager).GetStringValue("MessageBox_Title_Warning")
-                    .Message = CType(Resources, V1.ResourceManager).GetStringValue("General_Message_D")
+                    .Title = Resources.GetStringValue("MessageBox_Title_Warning")
+                    .Message = Resources.GetStringValue("General_Message_D")
                     .Buttons = MessageBoxButtons.OK
                     .Icon = MessageBoxIcon.Warning
                 End With
@@ -531,7 +531,7 @@ Friend Class AU4x6306
                 ' returns Valid, so the result is delivered and no error is raised.
                 If Not objCurrentSheet.Range("A" & currentRow).Value.ToString.ToLower = valuesByColumn.Item(0).Item(currentRow - 4).ToLower Then
                     result.Score = 0
-                    result.Message = CType(Resources, V1.ResourceManager).GetStringValue("Html_Response_A")
+                    result.Message = Resources.GetStringValue("Html_Response_A")
                     'tracer la fin de la méthode
                     Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_A")
 
@@ -554,7 +554,7 @@ Friend Class AU4x6306
                     ' as Test_Error.
                     If Not objCurrentSheet.Range(currentcellName & currentRow).Value.ToString.ToLower = valuesByLine.Item(actualFirstValue).Item(currentColumn).ToLower Then
                         result.Score = 0
-                        result.Message = CType(Resources, V1.ResourceManager).GetStringValue("Html_Response_B")
+                        result.Message = Resources.GetStringValue("Html_Response_B")
                         'tracer la fin de la méthode
                         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
 

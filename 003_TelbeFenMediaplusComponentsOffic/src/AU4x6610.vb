@@ -127,14 +127,14 @@ Friend Class AU4x6610
             objFolderInfos = New PluginComponent.FolderInfos()
             objFolderInfos.SourceFolder = Paths.SourceFilePath
             objFolderInfos.DestinationFolder = Paths(Resources)
-            objFileInfos = New PluginComponent.FileInfos(CType(Resources, V1.ResourceManager).GetStringValue("File_SourceName_1"), CType(Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            objFileInfos = New PluginComponent.FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
             objFolderInfos.FileInfosList.Add(objFileInfos)
 
             PluginComponent.FileSystem.FileCopy(objFolderInfos)
 
             ' Opens the copy made in the destination folder, so the source exercise file is
             ' never edited.
-            workbook = My.Component.ApplicationManager.Application.Workbooks.Open(Paths.WorkingFile(Resources, CType(Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1")))
+            workbook = My.Component.ApplicationManager.Application.Workbooks.Open(Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")))
             DirectCast(workbook, ExcelInterop._Workbook).Activate()
 
             'Ajout MPT-600
@@ -263,12 +263,12 @@ Friend Class AU4x6610
             ' The checks after this one pass workbook, so they must stay after this call. Each
             ' check returns the first non-Ok state, so the order here sets which problem the
             ' candidate is told about.
-            objReadyState = My.Component.PreTest.GetWorkBook(Me.Resources, workbook, Paths.WorkingFile(Me.Resources, CType(Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1")), Paths)
+            objReadyState = My.Component.PreTest.GetWorkBook(Me.Resources, workbook, Paths.WorkingFile(Me.Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
             If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return objReadyState
             End If
-            objReadyState = My.Component.PreTest.IsWorkBookHide(Me.Resources, CType(Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            objReadyState = My.Component.PreTest.IsWorkBookHide(Me.Resources, Resources.GetStringValue("File_DestinationName_1"))
             If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return objReadyState
@@ -362,7 +362,7 @@ Friend Class AU4x6610
             ' answered with A and never with B.
             If strCurrentFormula = String.Empty Then
                 result.Score = 0
-                result.Message = CType(Resources, V1.ResourceManager).GetStringValue("Html_Response_A")
+                result.Message = Resources.GetStringValue("Html_Response_A")
                 'Ajout MPT-614
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_A")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
@@ -372,7 +372,7 @@ Friend Class AU4x6610
             ' formula is never split.
             If objCommon.IsXLCVErr(objCellRange) Then
                 result.Score = 0
-                result.Message = CType(Resources, V1.ResourceManager).GetStringValue("Html_Response_B")
+                result.Message = Resources.GetStringValue("Html_Response_B")
                 'Ajout MPT-614
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
@@ -382,7 +382,7 @@ Friend Class AU4x6610
             Dim Index As Integer = strCurrentFormula.IndexOf(Dcount)
             If Index = -1 Then
                 result.Score = 0
-                result.Message = CType(Resources, V1.ResourceManager).GetStringValue("Html_Response_C")
+                result.Message = Resources.GetStringValue("Html_Response_C")
                 'Ajout MPT-614
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_C")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
@@ -391,7 +391,7 @@ Friend Class AU4x6610
             ' is answered with E before the arguments are parsed.
             If Index <> strCurrentFormula.LastIndexOf(Dcount) Then
                 result.Score = 0
-                result.Message = CType(Resources, V1.ResourceManager).GetStringValue("Html_Response_E")
+                result.Message = Resources.GetStringValue("Html_Response_E")
                 'Ajout MPT-614
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_E")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
@@ -417,7 +417,7 @@ Friend Class AU4x6610
             ' references such as $A$4:$F$20 match too.
             If strRange <> "A4:F20" And strRange <> "A4:F19" Then
                 result.Score = 0
-                result.Message = CType(Resources, V1.ResourceManager).GetStringValue("Html_Response_D")
+                result.Message = Resources.GetStringValue("Html_Response_D")
                 'Ajout MPT-614
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_D")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
@@ -429,7 +429,7 @@ Friend Class AU4x6610
             ' case.
             If ArrayFormula(1) <> String.Empty And ArrayFormula(1) <> "F4" And ArrayFormula(1) <> "I1" And ArrayFormula(1) <> "I5" And ArrayFormula(1) <> "6" And ArrayFormula(1).ToLower() <> Convert.ToChar(34) & objWorkbookManager.CellsReferenceText(0).Value.ToLower() & Convert.ToChar(34) Then
                 result.Score = 0
-                result.Message = CType(Resources, V1.ResourceManager).GetStringValue("Html_Response_E")
+                result.Message = Resources.GetStringValue("Html_Response_E")
                 'Ajout MPT-614
 
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_E")
@@ -443,7 +443,7 @@ Friend Class AU4x6610
             ' H1:I3) is accepted in every language.
             If ArrayFormula(2) <> Criteria & ")" And ArrayFormula(2) <> "H1:I3)" Then
                 result.Score = 0
-                result.Message = CType(Resources, V1.ResourceManager).GetStringValue("Html_Response_E")
+                result.Message = Resources.GetStringValue("Html_Response_E")
                 'Ajout MPT-614
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_E")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
@@ -452,7 +452,7 @@ Friend Class AU4x6610
             ' rejects anything written around it, such as =DCOUNT(...)+1.
             If strCurrentFormula.ToLower() <> "=" & strFormula.ToLower() Then
                 result.Score = 0
-                result.Message = CType(Resources, V1.ResourceManager).GetStringValue("Html_Response_E")
+                result.Message = Resources.GetStringValue("Html_Response_E")
                 'Ajout MPT-614
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_E")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)

@@ -134,13 +134,13 @@ Friend Class AU4x6611
             ioFolderInfos = New FolderInfos
             ioFolderInfos.SourceFolder = Paths.SourceFilePath
             ioFolderInfos.DestinationFolder = Paths(Resources)
-            ioFileInfos = New FileInfos(DirectCast(Resources, V1.ResourceManager).GetStringValue("File_SourceName_1"), DirectCast(Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            ioFileInfos = New FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
             ioFolderInfos.FileInfosList.Add(ioFileInfos)
             TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileSystem.FileCopy(ioFolderInfos)
 
             ' The workbook is opened from the same destination name that was just copied.
             ' PreTest and Test rely on that copy being the active workbook.
-            ioWorkbook = ApplicationManager.Application.Workbooks.Open(Paths.WorkingFile(Resources, DirectCast(Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1")))
+            ioWorkbook = ApplicationManager.Application.Workbooks.Open(Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")))
             ioWorkbook.Activate()
             If ioWorkbook IsNot Nothing Then
                 ApplicationManager.Application.ActiveWindow.WindowState = Ex.XlWindowState.xlMaximized
@@ -249,13 +249,13 @@ Friend Class AU4x6611
             ' The remaining checks use ioWorkbook, so the workbook must be found here first.
             ' Each check compares against a baseline captured in InitComplete, so InitComplete
             ' must have run before PreTest.
-            ioReadyState = My.Component.PreTest.GetWorkBook(Resources, ioWorkbook, Paths.WorkingFile(Resources, DirectCast(Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1")), Paths)
+            ioReadyState = My.Component.PreTest.GetWorkBook(Resources, ioWorkbook, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
             If ioReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ioReadyState
             End If
 
-            ioReadyState = My.Component.PreTest.IsWorkBookHide(Resources, DirectCast(Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            ioReadyState = My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
             If ioReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ioReadyState
@@ -345,13 +345,13 @@ Friend Class AU4x6611
             ' table reaches the field checks.
             If ioPivotTables.Count = 0 Then
                 result.Score = 0
-                result.Message = DirectCast(Resources, V1.ResourceManager).GetStringValue("Html_Response_B")
+                result.Message = Resources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
                 Return New AssignedUnit.ReadyState(1)
             End If
             If ioPivotTables.Count > 1 Then
                 result.Score = 0
-                result.Message = DirectCast(Resources, V1.ResourceManager).GetStringValue("Html_Response_A")
+                result.Message = Resources.GetStringValue("Html_Response_A")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
                 Return New AssignedUnit.ReadyState(1)
             End If
@@ -409,7 +409,7 @@ Friend Class AU4x6611
             ' feedback the learner sees.
             If piSourceOk = False Then
                 result.Score = 0
-                result.Message = DirectCast(Resources, V1.ResourceManager).GetStringValue("Html_Response_C")
+                result.Message = Resources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
                 Return New AssignedUnit.ReadyState(1)
             End If
@@ -419,7 +419,7 @@ Friend Class AU4x6611
             ' field checks.
             If DirectCast(piPivotTable.RowFields, Ex.PivotFields).Count <> 1 Then
                 result.Score = 0
-                result.Message = DirectCast(Resources, V1.ResourceManager).GetStringValue("Html_Response_D")
+                result.Message = Resources.GetStringValue("Html_Response_D")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
                 Return New AssignedUnit.ReadyState(1)
             End If
@@ -437,14 +437,14 @@ Friend Class AU4x6611
 
             If piRowString <> workbookManager.CellsReferenceText.Item(0).Value Then
                 result.Score = 0
-                result.Message = DirectCast(Resources, V1.ResourceManager).GetStringValue("Html_Response_D")
+                result.Message = Resources.GetStringValue("Html_Response_D")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
                 Return New AssignedUnit.ReadyState(1)
             End If
 
             If DirectCast(piPivotTable.ColumnFields, Ex.PivotFields).Count <> 1 Then
                 result.Score = 0
-                result.Message = DirectCast(Resources, V1.ResourceManager).GetStringValue("Html_Response_E")
+                result.Message = Resources.GetStringValue("Html_Response_E")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_E")
                 Return New AssignedUnit.ReadyState(1)
             End If
@@ -457,14 +457,14 @@ Friend Class AU4x6611
 
             If piRowString <> workbookManager.CellsReferenceText.Item(1).Value Then
                 result.Score = 0
-                result.Message = DirectCast(Resources, V1.ResourceManager).GetStringValue("Html_Response_E")
+                result.Message = Resources.GetStringValue("Html_Response_E")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_E")
                 Return New AssignedUnit.ReadyState(1)
             End If
 
             If DirectCast(piPivotTable.DataFields, Ex.PivotFields).Count <> 1 Then
                 result.Score = 0
-                result.Message = DirectCast(Resources, V1.ResourceManager).GetStringValue("Html_Response_H")
+                result.Message = Resources.GetStringValue("Html_Response_H")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_H")
                 Return New AssignedUnit.ReadyState(1)
             End If
@@ -484,7 +484,7 @@ Friend Class AU4x6611
 
             If piRowString <> workbookManager.CellsReferenceText.Item(2).Value Then
                 result.Score = 0
-                result.Message = DirectCast(Resources, V1.ResourceManager).GetStringValue("Html_Response_G")
+                result.Message = Resources.GetStringValue("Html_Response_G")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_G")
                 Return New AssignedUnit.ReadyState(1)
             End If
@@ -493,7 +493,7 @@ Friend Class AU4x6611
             ' so a wrong field is reported as Html_Response_G even if it is summed.
             If DirectCast(piPivotTable.DataFields(1), Ex.PivotField).Function <> Ex.XlConsolidationFunction.xlSum Then
                 result.Score = 0
-                result.Message = DirectCast(Resources, V1.ResourceManager).GetStringValue("Html_Response_F")
+                result.Message = Resources.GetStringValue("Html_Response_F")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_F")
                 Return New AssignedUnit.ReadyState(1)
             End If

@@ -154,11 +154,11 @@ Friend Class AU4x6819
             ' below is that copy under its destination name, never the source.
             sf.SourceFolder = Paths.SourceFilePath
             sf.DestinationFolder = Paths(Resources)
-            mf = New TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileInfos(CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_SourceName_1"), _
-                                           CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            mf = New TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileInfos(Resources.GetStringValue("File_SourceName_1"), _
+                                           Resources.GetStringValue("File_DestinationName_1"))
             sf.FileInfosList.Add(mf)
             TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileSystem.FileCopy(sf)
-            objWorkBook = My.Component.ApplicationManager.Application.Workbooks.Open(Filename:=Paths.WorkingFile(Resources, CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1")), Editable:=True)
+            objWorkBook = My.Component.ApplicationManager.Application.Workbooks.Open(Filename:=Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Editable:=True)
             objWorkBook.Activate()
             If Not (objWorkBook Is Nothing) Then
                 My.Component.ApplicationManager.Application.ActiveWindow.WindowState = XlWindowState.xlMaximized
@@ -346,13 +346,13 @@ Friend Class AU4x6819
                     Return preCheckState
                 End If
 
-                preCheckState = My.Component.PreTest.GetWorkBook(Resources, objWorkBook, Paths.WorkingFile(Resources, CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1")), Paths)
+                preCheckState = My.Component.PreTest.GetWorkBook(Resources, objWorkBook, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
                 If (preCheckState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                     TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                     Return preCheckState
                 End If
 
-                preCheckState = My.Component.PreTest.IsWorkBookHide(Resources, CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+                preCheckState = My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
                 If (preCheckState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                     TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                     Return preCheckState
@@ -473,7 +473,7 @@ Friend Class AU4x6819
                     ' failed answer still returns an Ok ready state: the ready state reports
                     ' the run, the score reports the learner.
                     result.Score = 0 'Résultat en pourcentage.
-                    result.Message = CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_A")
+                    result.Message = Resources.GetStringValue("Html_Response_A")
                     TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_A")
                     Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
@@ -482,7 +482,7 @@ Friend Class AU4x6819
                 ' one locked control or a locked B6 gives a score of 0.
                 If (shpCasExemple2.Locked Or shpCasExemple1.Locked Or CBool(objWorkSheet.Range("B6").Locked)) Then
                     result.Score = 0 'Résultat en pourcentage.
-                    result.Message = CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_A")
+                    result.Message = Resources.GetStringValue("Html_Response_A")
                     TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_A")
                     Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If

@@ -154,7 +154,7 @@ Friend Class AU4x8103 : Inherits AssignedUnitModel
             ' "File_DestinationName_1" resource, so the two names have to stay identical.
             loFolderInfos.DestinationFolder = Me.Paths(Me.Resources)
 
-            loFileInfos = New FileInfos(CType(Me.Resources, V1.ResourceManager).GetStringValue("File_SourceName_1"), CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            loFileInfos = New FileInfos(Me.Resources.GetStringValue("File_SourceName_1"), Me.Resources.GetStringValue("File_DestinationName_1"))
 
             loFolderInfos.FileInfosList.Add(loFileInfos)
 
@@ -163,7 +163,7 @@ Friend Class AU4x8103 : Inherits AssignedUnitModel
             Dim loWb As Microsoft.Office.Interop.Excel.Workbook
 
             ' On ouvre le fichier d'exercice 
-            loWb = My.Component.ApplicationManager.Application.Workbooks.Open(Me.Paths.WorkingFile(Me.Resources, CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1")))
+            loWb = My.Component.ApplicationManager.Application.Workbooks.Open(Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")))
 
             ' Activation du fichier
             loWb.Activate()
@@ -321,7 +321,7 @@ Friend Class AU4x8103 : Inherits AssignedUnitModel
             End If
 
             ' Récupération de la WorkBook
-            riReadyState = My.Component.PreTest.GetWorkBook(Me.Resources, loWb, Me.Paths.WorkingFile(Me.Resources, CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1")), Me.Paths)
+            riReadyState = My.Component.PreTest.GetWorkBook(Me.Resources, loWb, Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Me.Paths)
 
             If riReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
@@ -330,7 +330,7 @@ Friend Class AU4x8103 : Inherits AssignedUnitModel
             End If
 
             ' Vérification afin de s'assurer que le Workbook n'est pas caché
-            riReadyState = My.Component.PreTest.IsWorkBookHide(Me.Resources, CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            riReadyState = My.Component.PreTest.IsWorkBookHide(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1"))
 
             If riReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
@@ -430,7 +430,7 @@ Friend Class AU4x8103 : Inherits AssignedUnitModel
                 ' A wrong answer is a scored outcome, not an error. Score 0 is returned with state
                 ' Ready.
                 result.Score = 0
-                result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_SRF")
+                result.Message = Me.Resources.GetStringValue("Html_Response_SRF")
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
@@ -440,7 +440,7 @@ Friend Class AU4x8103 : Inherits AssignedUnitModel
             If Not My.Component.ApplicationManager.Application.ActiveCell.Column = 258 Or Not My.Component.ApplicationManager.Application.ActiveCell.Row = 66000 Then
 
                 result.Score = 0
-                result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_B")
+                result.Message = Me.Resources.GetStringValue("Html_Response_B")
 
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)

@@ -151,10 +151,10 @@ Friend Class AU4x8105
             Dim fodInfos = New Base.Component.FolderInfos With {.SourceFolder = Me.Paths.SourceFilePath, .DestinationFolder = Paths(Me.Resources)}
             ' The destination name from resources is also used to open the file below and to find
             ' it again in PreTest, so the resource keys must stay consistent.
-            filInfos = New Base.Component.FileInfos(CType(Resources, Base.V1.ResourceManager).GetStringValue("File_SourceName_1"), CType(Resources, Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            filInfos = New Base.Component.FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
             fodInfos.FileInfosList.Add(filInfos)
             Base.Component.FileSystem.FileCopy(fodInfos)
-            Dim Wb = My.Component.ApplicationManager.Application.Workbooks.Open(Paths.WorkingFile(Resources, CType(Resources, Base.V1.ResourceManager).GetStringValue("File_DestinationName_1")))
+            Dim Wb = My.Component.ApplicationManager.Application.Workbooks.Open(Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")))
             Wb.Activate()
 
             'Maximise l'application
@@ -294,13 +294,13 @@ Friend Class AU4x8105
             End If
 
             'Si ces variables ne sont pas remplies alors Wb égal cette variable
-            retourEtat = My.Component.PreTest.GetWorkBook(Me.Resources, vWorkBook, Me.Paths.WorkingFile(Me.Resources, CType(Me.Resources, Base.V1.ResourceManager).GetStringValue("File_DestinationName_1")), Me.Paths)
+            retourEtat = My.Component.PreTest.GetWorkBook(Me.Resources, vWorkBook, Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Me.Paths)
             If retourEtat.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return retourEtat
             End If
 
-            retourEtat = My.Component.PreTest.IsWorkBookHide(Me.Resources, CType(Me.Resources, Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            retourEtat = My.Component.PreTest.IsWorkBookHide(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1"))
             If retourEtat.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return retourEtat
@@ -392,7 +392,7 @@ Friend Class AU4x8105
             ' method still returns Ok. An error state comes only from exceptions.
             If CheckA2Format(oWb, currentCell) = False Then
                 result.Score = 0
-                result.Message = CType(Me.Resources, Base.V1.ResourceManager).GetStringValue("Html_Response_SRF")
+                result.Message = Me.Resources.GetStringValue("Html_Response_SRF")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
                 Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -403,7 +403,7 @@ Friend Class AU4x8105
             ' gets the Html_Response_SRF message, even if content remains.
             If currentCell.Text.ToString <> String.Empty Then
                 result.Score = 0
-                result.Message = CType(Me.Resources, Base.V1.ResourceManager).GetStringValue("Html_Response_B")
+                result.Message = Me.Resources.GetStringValue("Html_Response_B")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
                 Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If

@@ -129,14 +129,14 @@ Class AU4x8116
             objFileInfos = New FolderInfos With {.SourceFolder = Paths.SourceFilePath, .DestinationFolder = Paths(Resources)}
             ' Both resource keys must exist in the resource manager. The destination name is
             ' reused for the open below and in PreTest.
-            objFileCopy = New FileInfos(CType(Resources, V1.ResourceManager).GetStringValue("File_SourceName_1"), CType(Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            objFileCopy = New FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
             objFileInfos.FileInfosList.Add(objFileCopy)
             ' The copy must finish before the open below, which works on the copied file in
             ' the working folder.
             frm.FileCopy(objFileInfos)
 
             'Création du workbook
-            Dim oWB As Xl.Workbook = My.Component.ApplicationManager.Application.Workbooks.Open(Paths.WorkingFile(Resources, CType(Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1")))
+            Dim oWB As Xl.Workbook = My.Component.ApplicationManager.Application.Workbooks.Open(Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")))
             oWB.Activate()
 
             If Not oWB Is Nothing Then
@@ -285,7 +285,7 @@ Class AU4x8116
             '******************************
             'Traitement : Récupérer workbook
             '******************************
-            resultState = My.Component.PreTest.GetWorkBook(Resources, oWB, Paths.WorkingFile(Resources, CType(Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1")), Paths)
+            resultState = My.Component.PreTest.GetWorkBook(Resources, oWB, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
             ' Every check after this one uses oWB, so this call must stay ahead of them.
             If resultState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace([GetType]().ToString(), "PreTest")
@@ -295,7 +295,7 @@ Class AU4x8116
             '*******************************************
             'Traitement : Vérifier si le workbook est masqué
             '*******************************************
-            resultState = My.Component.PreTest.IsWorkBookHide(Resources, CType(Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            resultState = My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
             If resultState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace([GetType]().ToString(), "PreTest")
                 Return resultState
@@ -423,7 +423,7 @@ Class AU4x8116
                 ' only part of the cell's text carries the style. This must come before the
                 ' Boolean casts below, which cannot convert DBNull.
                 result.Score = 0
-                result.Message = CType(Resources, V1.ResourceManager).GetStringValue("Html_Response_B")
+                result.Message = Resources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace([GetType]().ToString(), "Test", "Html_Response_B")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -434,7 +434,7 @@ Class AU4x8116
             If Not CType(myRange.Font.Bold, Boolean) Or Not CType(myRange.Font.Italic, Boolean) Then
                 ' Reached when either bold or italic is missing. Both must be set to pass.
                 result.Score = 0
-                result.Message = CType(Resources, V1.ResourceManager).GetStringValue("Html_Response_SRF")
+                result.Message = Resources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace([GetType]().ToString(), "Test", "Html_Response_SRF")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -445,7 +445,7 @@ Class AU4x8116
             If myRange.Font.Color Is System.DBNull.Value Then
                 ' Reached when the text in the cell has more than one font colour.
                 result.Score = 0
-                result.Message = CType(Resources, V1.ResourceManager).GetStringValue("Html_Response_C")
+                result.Message = Resources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace([GetType]().ToString(), "Test", "Html_Response_C")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -457,7 +457,7 @@ Class AU4x8116
                 ' The colour is compared as the text of its value, so only that exact decimal
                 ' string passes.
                 result.Score = 0
-                result.Message = CType(Resources, V1.ResourceManager).GetStringValue("Html_Response_D")
+                result.Message = Resources.GetStringValue("Html_Response_D")
                 TraceHelp.FinTrace([GetType]().ToString(), "Test", "Html_Response_D")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -469,7 +469,7 @@ Class AU4x8116
                 ' OrElse means ModifyColor runs only when B1 and A2 carry no bold or italic.
                 ' Any style on either neighbour fails with Html_Response_E.
                 result.Score = 0
-                result.Message = CType(Resources, V1.ResourceManager).GetStringValue("Html_Response_E")
+                result.Message = Resources.GetStringValue("Html_Response_E")
                 TraceHelp.FinTrace([GetType]().ToString(), "Test", "Html_Response_E")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If

@@ -110,14 +110,14 @@ Friend Class AU4x8215
             Dim oFoldeInfos As New FolderInfos With {.SourceFolder = Paths.SourceFilePath, .DestinationFolder = Paths(Resources)}
             ' The destination name from File_DestinationName_1 is also the name opened below and
             ' looked up in PreTest. All of these uses must resolve to the same file.
-            oFileInfos = New FileInfos(CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_SourceName_1"), CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            oFileInfos = New FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
             oFoldeInfos.FileInfosList.Add(oFileInfos)
             TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileSystem.FileCopy(oFoldeInfos)
 
             'ouverture du document cible
             '---------------------------
             Dim xl As Microsoft.Office.Interop.Excel.Workbook
-            xl = My.Component.ApplicationManager.Application.Workbooks.Open(Paths.WorkingFile(Me.Resources, CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1")))
+            xl = My.Component.ApplicationManager.Application.Workbooks.Open(Paths.WorkingFile(Me.Resources, Resources.GetStringValue("File_DestinationName_1")))
             xl.Activate()
 
             If xl IsNot Nothing Then
@@ -252,7 +252,7 @@ Friend Class AU4x8215
 
             'Vérification du classeur contenu dans l'application
             '----------------------------------------------------
-            oReturn = My.Component.PreTest.GetWorkBook(Me.Resources, xl, Paths.WorkingFile(Me.Resources, CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1")), Me.Paths)
+            oReturn = My.Component.PreTest.GetWorkBook(Me.Resources, xl, Paths.WorkingFile(Me.Resources, Resources.GetStringValue("File_DestinationName_1")), Me.Paths)
             If oReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oReturn
@@ -260,7 +260,7 @@ Friend Class AU4x8215
 
             'Vérifie que l'application n'est pas visible
             '---------------------------------------------------
-            oReturn = My.Component.PreTest.IsWorkBookHide(Me.Resources, CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            oReturn = My.Component.PreTest.IsWorkBookHide(Me.Resources, Resources.GetStringValue("File_DestinationName_1"))
             If oReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oReturn
@@ -317,24 +317,24 @@ Friend Class AU4x8215
             ' when S1, S3 and S4 remain.
             If xl.Sheets.Count >= 4 Then
                 result.Score = 0
-                result.Message = CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_SRF")
+                result.Message = Resources.GetStringValue("Html_Response_SRF")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
                 ' Every scored outcome, pass or fail, returns OK. The ReadyState reports whether
                 ' the run completed, and the verdict travels in result.
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             ElseIf xl.Sheets.Count < 3 Then
                 result.Score = 0
-                result.Message = CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_A")
+                result.Message = Resources.GetStringValue("Html_Response_A")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             ElseIf HasSheetName(xl) Then
                 result.Score = 0
-                result.Message = CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_B")
+                result.Message = Resources.GetStringValue("Html_Response_B")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             ElseIf IsSheetRenamed(xl) Then
                 result.Score = 0
-                result.Message = CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_SRF")
+                result.Message = Resources.GetStringValue("Html_Response_SRF")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             Else

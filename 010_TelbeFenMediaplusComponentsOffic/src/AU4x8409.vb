@@ -102,8 +102,8 @@ Friend Class AU4x8409
             }
 
             fileInfos = New TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileInfos( _
-                    DirectCast(Me.Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_SourceName_1"), _
-                    DirectCast(Me.Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1") _
+                    Me.Resources.GetStringValue("File_SourceName_1"), _
+                    Me.Resources.GetStringValue("File_DestinationName_1") _
             )
             folderInfos.FileInfosList.Add(fileInfos)
 
@@ -115,7 +115,7 @@ Friend Class AU4x8409
             Dim book As Microsoft.Office.Interop.Excel.Workbook
             book = My.Component.ApplicationManager.Application.Workbooks.Open( _
                 Me.Paths.WorkingFile(Me.Resources, _
-                    DirectCast(Me.Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1")))
+                    Me.Resources.GetStringValue("File_DestinationName_1")))
             book.Activate()
 
             If book IsNot Nothing Then
@@ -223,13 +223,13 @@ Friend Class AU4x8409
             End If
 
             result = My.Component.PreTest.GetWorkBook(Me.Resources, book, Me.Paths.WorkingFile(Me.Resources, _
-            DirectCast(Me.Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1")), Me.Paths)
+            Me.Resources.GetStringValue("File_DestinationName_1")), Me.Paths)
             If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), FUNCTION_NAME_AS_STRING)
                 Return result
             End If
 
-            result = My.Component.PreTest.IsWorkBookHide(Me.Resources, DirectCast(Me.Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            result = My.Component.PreTest.IsWorkBookHide(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1"))
             If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), FUNCTION_NAME_AS_STRING)
                 Return result
@@ -328,13 +328,13 @@ Friend Class AU4x8409
                 If axis.MajorUnitIsAuto Then
                     result.Score = 0
                     ' Score NON validé, on renvoit le message "Attention, le contrôle doit être géré manuellement"
-                    result.Message = DirectCast(Me.Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_SRF")
+                    result.Message = Me.Resources.GetStringValue("Html_Response_SRF")
                     Tools.TraceHelp.FinTrace(Me.GetType().ToString(), FUNCTION_NAME_AS_STRING, "Html_Response_SRF")
                     Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                 Else
                     result.Score = 0
                     ' Score validé à 0, on renvoit le message 'Vous avez changé la seconde unité majeure par ...
-                    result.Message = DirectCast(Me.Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_B").Replace("#1", axis.MajorUnit.ToString())
+                    result.Message = Me.Resources.GetStringValue("Html_Response_B").Replace("#1", axis.MajorUnit.ToString())
                     Tools.TraceHelp.FinTrace(Me.GetType().ToString(), FUNCTION_NAME_AS_STRING, "Html_Response_B")
                     Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If

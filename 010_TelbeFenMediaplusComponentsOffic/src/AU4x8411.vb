@@ -124,7 +124,7 @@ Friend Class AU4x8411
                                                                      .DestinationFolder = Me.Paths(Me.Resources)}
             ' File_DestinationName_1 is also read to open the workbook below and in PreTest
             ' (GetWorkBook, IsWorkBookHide). All of these must name the same file.
-            fileInfoInList = New TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileInfos(CType(Me.Resources, V1.ResourceManager).GetStringValue("File_SourceName_1"), CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            fileInfoInList = New TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileInfos(Me.Resources.GetStringValue("File_SourceName_1"), Me.Resources.GetStringValue("File_DestinationName_1"))
             listOfFilesToCopy.FileInfosList.Add(fileInfoInList)
 
             ' The copy is made before opening, so Excel opens the working copy in the
@@ -135,7 +135,7 @@ Friend Class AU4x8411
 
             Dim workbook As Microsoft.Office.Interop.Excel.Workbook = My.Component.ApplicationManager.Application.Workbooks.Open _
                 (Me.Paths.WorkingFile(Me.Resources, _
-                                      CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1")))
+                                      Me.Resources.GetStringValue("File_DestinationName_1")))
 
             'activating the workbook 
             workbook.Activate()
@@ -299,7 +299,7 @@ Friend Class AU4x8411
 
             'Classeur non actif 
             stateOk = My.Component.PreTest.GetWorkBook(Me.Resources, workbook, Me.Paths.WorkingFile(Me.Resources, _
-               CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1")), Me.Paths)
+               Me.Resources.GetStringValue("File_DestinationName_1")), Me.Paths)
 
 
             If stateOk.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
@@ -307,7 +307,7 @@ Friend Class AU4x8411
             End If
 
             'Classeur caché : affichage message du guide systèmatique
-            stateOk = My.Component.PreTest.IsWorkBookHide(Me.Resources, CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            stateOk = My.Component.PreTest.IsWorkBookHide(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1"))
             If stateOk.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return stateOk
@@ -447,7 +447,7 @@ Friend Class AU4x8411
             ' learner 0 fails.
             If ChartGroup.Overlap >= Me.seriesOverLap Then
                 result.Score = 0
-                result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_SRF")
+                result.Message = Me.Resources.GetStringValue("Html_Response_SRF")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -456,7 +456,7 @@ Friend Class AU4x8411
             ' learner 200 passes; learner 150 fails with Html_Response_B.
             If ChartGroup.GapWidth <= Me.seriesGapWidth Then
                 result.Score = 0
-                result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_B")
+                result.Message = Me.Resources.GetStringValue("Html_Response_B")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If

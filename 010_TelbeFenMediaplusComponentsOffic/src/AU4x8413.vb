@@ -135,7 +135,7 @@ Friend Class AU4x8413
             loFolderInfos.SourceFolder = Me.Paths.SourceFilePath
             loFolderInfos.DestinationFolder = Me.Paths(Me.Resources)
 
-            FileInfos = New FileInfos(CType(Me.Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_SourceName_1"), CType(Me.Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            FileInfos = New FileInfos(Me.Resources.GetStringValue("File_SourceName_1"), Me.Resources.GetStringValue("File_DestinationName_1"))
             loFolderInfos.FileInfosList.Add(FileInfos)
 
             ' The source file is copied into the work folder first, and only the copy is opened.
@@ -143,7 +143,7 @@ Friend Class AU4x8413
             FileSystem.FileCopy(loFolderInfos)
 
             loWorkBook = My.Component.ApplicationManager.Application.Workbooks.Open( _
-       Me.Paths.WorkingFile(Me.Resources, CType(Me.Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1")))
+       Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")))
 
             'Ouvrir et activer le classeur de la source
             loWorkBook.Activate()
@@ -284,7 +284,7 @@ Friend Class AU4x8413
             ''''''''''''''''''''' Tests programme '''''''''''''''''''''
 
             'Récupérer le classeur Excel 
-            lorReadyState = My.Component.PreTest.GetWorkBook(Me.Resources, WbTemp, Me.Paths.WorkingFile(Me.Resources, CType(Me.Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1")), Me.Paths)
+            lorReadyState = My.Component.PreTest.GetWorkBook(Me.Resources, WbTemp, Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Me.Paths)
 
             'Vérifier si le fichier existe
             If lorReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
@@ -293,7 +293,7 @@ Friend Class AU4x8413
             End If
 
             ' est masqué
-            lorReadyState = My.Component.PreTest.IsWorkBookHide(Me.Resources, CType(Me.Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            lorReadyState = My.Component.PreTest.IsWorkBookHide(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1"))
 
             If lorReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
@@ -380,7 +380,7 @@ Friend Class AU4x8413
                 ' Grading is all or nothing. Any orientation other than landscape scores 0, and
                 ' landscape scores 100.
                 result.Score = 0
-                result.Message = CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_SRF")
+                result.Message = Resources.GetStringValue("Html_Response_SRF")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
                 ' A failing grade is a normal outcome, not an error. It still returns ReadyState
                 ' Ok with the score and message set in result.

@@ -128,13 +128,13 @@ Friend Class AU4x8505
             srcFolder.SourceFolder = Paths.SourceFilePath
             srcFolder.DestinationFolder = Paths(Resources)
 
-            destFilesInfos = New FileInfos(CType(Resources, Plugin.Base.V1.ResourceManager).GetStringValue("File_SourceName_1"), CType(Resources, Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            destFilesInfos = New FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
             srcFolder.FileInfosList.Add(destFilesInfos)
             Plugin.Base.Component.FileSystem.FileCopy(srcFolder)
 
             ' This opens the copy made above, named by File_DestinationName_1, never the
             ' source file. The copy must therefore happen first.
-            Dim objRefClasseur As Workbook = My.Component.ApplicationManager.Application.Workbooks.Open(Paths.WorkingFile(Resources, CType(Resources, Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1")))
+            Dim objRefClasseur As Workbook = My.Component.ApplicationManager.Application.Workbooks.Open(Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")))
             objRefClasseur.Activate()
             If Not objRefClasseur Is Nothing Then
                 My.Component.ApplicationManager.Application.ActiveWindow.WindowState = XlWindowState.xlMaximized
@@ -280,14 +280,14 @@ Friend Class AU4x8505
             End If
 
             'recupere le classeur , le chemin et le workbook
-            rst = My.Component.PreTest.GetWorkBook(Resources, excelWorkbook, Paths.WorkingFile(Resources, CType(Resources, Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1")), Paths)
+            rst = My.Component.PreTest.GetWorkBook(Resources, excelWorkbook, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
             If rst.ReadyState <> 1 Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rst
             End If
 
             'test si le workbook est masque
-            rst = My.Component.PreTest.IsWorkBookHide(Resources, CType(Resources, Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            rst = My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
             If rst.ReadyState <> 1 Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rst

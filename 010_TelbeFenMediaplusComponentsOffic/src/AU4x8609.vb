@@ -115,8 +115,8 @@ Friend Class AU4x8609
                 .DestinationFolder = Me.Paths(Me.Resources)
             End With
             '
-            fi = New TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileInfos(CType(Me.Resources, V1.ResourceManager).GetStringValue("File_SourceName_1"), _
-                                    CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            fi = New TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileInfos(Me.Resources.GetStringValue("File_SourceName_1"), _
+                                    Me.Resources.GetStringValue("File_DestinationName_1"))
             '
             objFolderInfos.FileInfosList.Add(fi)
             ' The source file is copied into the working folder before it is opened, so the
@@ -124,7 +124,7 @@ Friend Class AU4x8609
             TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileSystem.FileCopy(objFolderInfos)
             '
             Dim wbk As XL.Workbook = My.Component.ApplicationManager.Application.Workbooks.Open( _
-Me.Paths.WorkingFile(Me.Resources, CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1")))
+Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")))
             wbk.Activate()
             If wbk IsNot Nothing Then
                 My.Component.ApplicationManager.Application.ActiveWindow.WindowState = XL.XlWindowState.xlMaximized
@@ -236,14 +236,14 @@ Me.Paths.WorkingFile(Me.Resources, CType(Me.Resources, V1.ResourceManager).GetSt
             End If
             '
             ' Work book can be found
-            oState = My.Component.PreTest.GetWorkBook(Me.Resources, wbk, Me.Paths.WorkingFile(Me.Resources, CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1")), Me.Paths)
+            oState = My.Component.PreTest.GetWorkBook(Me.Resources, wbk, Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Me.Paths)
             If oState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oState
             End If
             '
             ' Work book name correct
-            oState = My.Component.PreTest.IsWorkBookHide(Me.Resources, CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            oState = My.Component.PreTest.IsWorkBookHide(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1"))
             If oState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oState
@@ -334,7 +334,7 @@ Me.Paths.WorkingFile(Me.Resources, CType(Me.Resources, V1.ResourceManager).GetSt
             LstResult.Add(New KeyValuePair(Of String, String)("Cannes", "70"))
             ' Only the Marseille name comes from the resources, so it can differ between resource
             ' sets. The other cities and all the codes are fixed.
-            LstResult.Add(New KeyValuePair(Of String, String)(CType(Me.Resources, V1.ResourceManager).GetStringValue("Var_Marseille"), "67"))
+            LstResult.Add(New KeyValuePair(Of String, String)(Me.Resources.GetStringValue("Var_Marseille"), "67"))
             LstResult.Add(New KeyValuePair(Of String, String)("Preston", "55"))
             LstResult.Add(New KeyValuePair(Of String, String)("Liverpool", "68"))
             LstResult.Add(New KeyValuePair(Of String, String)("Maidstone", "72"))
@@ -345,14 +345,14 @@ Me.Paths.WorkingFile(Me.Resources, CType(Me.Resources, V1.ResourceManager).GetSt
             ' failure returns ReadyOK with a score of 0.
             If IsEmpty(rngCellMoney) Then
                 result.Score = 0
-                result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_SRF")
+                result.Message = Me.Resources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             If IsEmpty(rngCellCityText) Then
                 result.Score = 0
-                result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_C")
+                result.Message = Me.Resources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -366,7 +366,7 @@ Me.Paths.WorkingFile(Me.Resources, CType(Me.Resources, V1.ResourceManager).GetSt
             ' either order. Swapping the two cities is therefore accepted.
             If rngCellMoney.Value.ToString.ToLower & rngCellCityText.Value.ToString.ToLower <> strValeurCelluleCity & strValeurCelluleCity2 And rngCellMoney.Value.ToString.ToLower & rngCellCityText.Value.ToString.ToLower <> strValeurCelluleCity2 & strValeurCelluleCity Then
                 result.Score = 0
-                result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_C")
+                result.Message = Me.Resources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -374,7 +374,7 @@ Me.Paths.WorkingFile(Me.Resources, CType(Me.Resources, V1.ResourceManager).GetSt
             ' J5 must stay empty. It is also outside the cells PreTest allows to be edited.
             If Not IsEmpty(rngCellSolde) Then
                 result.Score = 0
-                result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_B")
+                result.Message = Me.Resources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -393,12 +393,12 @@ Me.Paths.WorkingFile(Me.Resources, CType(Me.Resources, V1.ResourceManager).GetSt
                     If (rngCellCityTextValue.Text.ToString = String.Empty) Then
 
                         result.Score = 0
-                        result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_E")
+                        result.Message = Me.Resources.GetStringValue("Html_Response_E")
                         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_E")
                         Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                     Else
                         result.Score = 0
-                        result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_D")
+                        result.Message = Me.Resources.GetStringValue("Html_Response_D")
                         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
                         Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 

@@ -98,13 +98,13 @@ Friend Class AU4x8614
             ' under its destination name, so the source is not opened here.
             Dim lFoldersInfos As New Plugin.Base.Component.FolderInfos With {.SourceFolder = Paths.SourceFilePath, .DestinationFolder = Paths(Resources)}
 
-            lFileInfos1 = New Plugin.Base.Component.FileInfos(CType(Resources, Plugin.Base.V1.ResourceManager).GetStringValue("File_SourceName_1"),
-                                                              CType(Resources, Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            lFileInfos1 = New Plugin.Base.Component.FileInfos(Resources.GetStringValue("File_SourceName_1"),
+                                                              Resources.GetStringValue("File_DestinationName_1"))
             lFoldersInfos.FileInfosList.Add(lFileInfos1)
 
             Plugin.Base.Component.FileSystem.FileCopy(lFoldersInfos)
 
-            Dim wb As Workbook = ApplicationManagerComponent.Application.Workbooks.Open(Paths.WorkingFile(Resources, CType(Resources, Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1")))
+            Dim wb As Workbook = ApplicationManagerComponent.Application.Workbooks.Open(Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")))
             CType(wb, _Workbook).Activate()
             ' Maximizing the active window shows the just-activated workbook full size.
             If wb IsNot Nothing Then ApplicationManagerComponent.Application.ActiveWindow.WindowState = XlWindowState.xlMaximized
@@ -206,13 +206,13 @@ Friend Class AU4x8614
 
             ' wb is Nothing until this call, so every check that uses wb must stay after it. The
             ' file name must match the one copied and opened in Init.
-            lreadyState = PreTestComponent.GetWorkBook(Resources, wb, Paths.WorkingFile(Resources, CType(Resources, Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1")), Paths)
+            lreadyState = PreTestComponent.GetWorkBook(Resources, wb, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
             If lreadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, NameOf(PreTest))
                 Return lreadyState
             End If
 
-            lreadyState = PreTestComponent.IsWorkBookHide(Resources, CType(Resources, Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            lreadyState = PreTestComponent.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
             If lreadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, NameOf(PreTest))
                 Return lreadyState
@@ -286,7 +286,7 @@ Friend Class AU4x8614
             Select Case pivotTable.LayoutRowDefault
                 Case XlLayoutRowType.xlCompactRow
                     result.Score = 0
-                    result.Message = CType(Resources, Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_SRF")
+                    result.Message = Resources.GetStringValue("Html_Response_SRF")
 
                     TraceHelp.FinTrace(Me.GetType.ToString, NameOf(Test), "Html_Response_SRF")
                     Return New ReadyState(ReadyState.EnuReadyState.Ok)
@@ -297,7 +297,7 @@ Friend Class AU4x8614
                     result.Message = Resources.HtmlWellDone
                 Case Else
                     result.Score = 0
-                    result.Message = CType(Resources, Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_B")
+                    result.Message = Resources.GetStringValue("Html_Response_B")
                     TraceHelp.FinTrace(Me.GetType.ToString, NameOf(Test), "Html_Response_B")
                     Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End Select

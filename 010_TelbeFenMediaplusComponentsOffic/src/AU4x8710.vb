@@ -125,7 +125,7 @@ Friend Class AU4x8710
             Dim folderInfos As New FolderInfos() With {.SourceFolder = Me.Paths.SourceFilePath, .DestinationFolder = Me.Paths(Me.Resources)}
             ' The same File_DestinationName_1 key names the copy, the workbook opened below and
             ' the one PreTest looks up. All three must keep using the same key.
-            copiedFileInfos = New FileInfos(CType(Me.Resources, V1.ResourceManager).GetStringValue("File_SourceName_1"), CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            copiedFileInfos = New FileInfos(Me.Resources.GetStringValue("File_SourceName_1"), Me.Resources.GetStringValue("File_DestinationName_1"))
             folderInfos.FileInfosList.Add(copiedFileInfos)
             Client.Plugin.Base.Component.FileSystem.FileCopy(folderInfos)
             'End of copy files
@@ -236,7 +236,7 @@ Friend Class AU4x8710
             'End of check cell active in edit mode
 
             'Check user action
-            Dim getWorkbookReadyState As AssignedUnit.ReadyState = My.Component.PreTest.GetWorkBook(Me.Resources, wb, Me.Paths.WorkingFile(Me.Resources, CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1")), Me.Paths)
+            Dim getWorkbookReadyState As AssignedUnit.ReadyState = My.Component.PreTest.GetWorkBook(Me.Resources, wb, Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Me.Paths)
             ' GetWorkBook receives wb by reference. Every check after this one reads wb, so it
             ' must stay ahead of them.
             If getWorkbookReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
@@ -246,7 +246,7 @@ Friend Class AU4x8710
             'End of check user action
 
             'Check if the learner has incorrectly displayed or hidden the workbook
-            Dim isWorkBookHideReadyState As ReadyState = My.Component.PreTest.IsWorkBookHide(Me.Resources, CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            Dim isWorkBookHideReadyState As ReadyState = My.Component.PreTest.IsWorkBookHide(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1"))
 
             If isWorkBookHideReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
@@ -360,7 +360,7 @@ Friend Class AU4x8710
             'Check if formulas are used in cell
             If Not CBool(cellRange.HasFormula) Then
                 result.Score = 0
-                result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_SRF")
+                result.Message = Me.Resources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_SRF")
                 Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
@@ -371,7 +371,7 @@ Friend Class AU4x8710
                 ' A formula that evaluates to an error value is rejected before its text is
                 ' parsed.
                 result.Score = 0
-                result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_B")
+                result.Message = Me.Resources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_B")
                 Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
@@ -392,12 +392,12 @@ Friend Class AU4x8710
             'Check how many PMT functions
             If posOpenParentheses = -1 Then
                 result.Score = 0
-                result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_D")
+                result.Message = Me.Resources.GetStringValue("Html_Response_D")
                 TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_D")
                 Return New ReadyState(ReadyState.EnuReadyState.Ok)
             ElseIf posOpenParentheses <> celluleFormula.LastIndexOf(strFuncPMT) Then
                 result.Score = 0
-                result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_I")
+                result.Message = Me.Resources.GetStringValue("Html_Response_I")
                 TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_I")
                 Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
@@ -416,7 +416,7 @@ Friend Class AU4x8710
             ' Check the rate value
             If jalralorCommon.safeSubstring(fctArgs(0), strFuncPMT.Length() + 1, 2) <> "F4" Then
                 result.Score = 0
-                result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_E")
+                result.Message = Me.Resources.GetStringValue("Html_Response_E")
                 TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_E")
                 Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
@@ -427,7 +427,7 @@ Friend Class AU4x8710
             ' exactly F4/12, and a bracketed rate such as (F4)/12 already fails the F4 check.
             If jalralorCommon.safeSubstring(fctArgs(0), strFuncPMT.Length() + 3, 3) <> "/12" Then
                 result.Score = 0
-                result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_F")
+                result.Message = Me.Resources.GetStringValue("Html_Response_F")
                 TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_F")
                 Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
@@ -435,7 +435,7 @@ Friend Class AU4x8710
             ' Check the number of repayment
             If fctArgs(1) <> "G4" Then
                 result.Score = 0
-                result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_G")
+                result.Message = Me.Resources.GetStringValue("Html_Response_G")
                 TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_G")
                 Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
@@ -445,7 +445,7 @@ Friend Class AU4x8710
                 ' The last argument still carries the closing parenthesis of PMT, so the borrowed
                 ' amount must read exactly E4). Any extra term after E4 inside PMT fails here.
                 result.Score = 0
-                result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_H")
+                result.Message = Me.Resources.GetStringValue("Html_Response_H")
                 TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_H")
                 Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
@@ -463,12 +463,12 @@ Friend Class AU4x8710
             'Check how many ABS functions
             If posOpenParentheses = -1 Then
                 result.Score = 0
-                result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_C")
+                result.Message = Me.Resources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_C")
                 Return New ReadyState(ReadyState.EnuReadyState.Ok)
             ElseIf posOpenParentheses <> celluleFormula.LastIndexOf(strFuncAbs) Then
                 result.Score = 0
-                result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_I")
+                result.Message = Me.Resources.GetStringValue("Html_Response_I")
                 TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_I")
                 Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
@@ -479,7 +479,7 @@ Friend Class AU4x8710
                 ' =1+ABS(...). The whole formula must be "=" followed by the ABS call and nothing
                 ' else.
                 result.Score = 0
-                result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_I")
+                result.Message = Me.Resources.GetStringValue("Html_Response_I")
                 TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_I")
                 Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If

@@ -107,7 +107,7 @@ Friend Class AU4x8811
             ' OUI  : Renseigner les informations sur les fichiers à copier
             ' NON  : Supprimer ces lignes
             ' ---------------------------------
-            sourceFile1 = New Base.Component.FileInfos(CType(Resources, Base.V1.ResourceManager).GetStringValue("File_SourceName_1"), CType(Resources, Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            sourceFile1 = New Base.Component.FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
             ' The file named by File_SourceName_1 is copied under the name File_DestinationName_1;
             ' Init and PreTest open and look up the working file by that destination name.
             FI.FileInfosList.Add(sourceFile1)
@@ -119,7 +119,7 @@ Friend Class AU4x8811
             ' NON  : Supprimer ces lignes
             ' ---------------------------------
             ' Excel
-            Dim excelFile As Microsoft.Office.Interop.Excel.Workbook = My.Component.ApplicationManager.Application.Workbooks.Open(Paths.WorkingFile(Resources, CType(Resources, Base.V1.ResourceManager).GetStringValue("File_DestinationName_1")))
+            Dim excelFile As Microsoft.Office.Interop.Excel.Workbook = My.Component.ApplicationManager.Application.Workbooks.Open(Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")))
             excelFile.Activate()
             If excelFile IsNot Nothing Then
                 ' The workbook is opened and activated first, so ActiveWindow here refers to its
@@ -266,7 +266,7 @@ Friend Class AU4x8811
             ' Vérifier l'instance de l'objet WorkBook 
             ' Traitement automatique : Ne pas modifier
             ' ---------------------------------------------
-            ro = My.Component.PreTest.GetWorkBook(Resources, objWorkbook, Paths.WorkingFile(Resources, CType(Resources, Base.V1.ResourceManager).GetStringValue("File_DestinationName_1")), Paths)
+            ro = My.Component.PreTest.GetWorkBook(Resources, objWorkbook, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
             ' objWorkbook starts as Nothing and is not assigned anywhere else in this method; the
             ' checks below use whatever this call leaves in it.
             If ro.ReadyState <> Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
@@ -279,7 +279,7 @@ Friend Class AU4x8811
             ' OUI : Adapter le code
             ' NON : Supprimer ces lignes
             ' --------------------------------------------------------------
-            ro = My.Component.PreTest.IsWorkBookHide(Resources, CType(Resources, Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            ro = My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
             If ro.ReadyState <> Base.AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ro
@@ -377,7 +377,7 @@ Friend Class AU4x8811
             ' receives the Html_Response_SRF message, not Html_Response_B.
             If IsLockedCell(xlsRange) Then
                 result.Score = 0
-                result.Message = CType(Resources, Base.V1.ResourceManager).GetStringValue("Html_Response_SRF")
+                result.Message = Resources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
                 ' A wrong answer is still a normal outcome with score 0, so the state is Ready;
                 ' only exceptions signal a failure of the step itself.
@@ -385,7 +385,7 @@ Friend Class AU4x8811
             End If
             If IsUnlockedOthersCells(xlsSheet) Then
                 result.Score = 0
-                result.Message = CType(Resources, Base.V1.ResourceManager).GetStringValue("Html_Response_B")
+                result.Message = Resources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
                 Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.enuReadyState.Ok)
             End If

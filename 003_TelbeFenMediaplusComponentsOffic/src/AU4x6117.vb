@@ -111,14 +111,14 @@ Public Overrides Function Init() As Client.Plugin.Base.AssignedUnit.ReadyState
         ' PreTest also uses to find the workbook, so that key names one file throughout.
         Client.Plugin.Base.Component.FileSystem.FileCopy(objFolders)
 
-        oWorkbook = CType(My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Excel.Application).Workbooks.Open(Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")))
+        oWorkbook = My.Component.ApplicationManager.Application.Workbooks.Open(Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")))
 
         ' Activation matters because InitComplete and Test read ActiveWorkbook rather than
         ' holding this reference.
         CType(oWorkbook, Microsoft.Office.Interop.Excel._Workbook).Activate()
 
         If oWorkbook IsNot Nothing Then
-            CType(My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Excel.Application).ActiveWindow.WindowState = Microsoft.Office.Interop.Excel.XlWindowState.xlMaximized
+            My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Microsoft.Office.Interop.Excel.XlWindowState.xlMaximized
         End If
 
         'Appel des tâches finales du composant Init : Mise en attente, sélection de cellule, remise des paramétres standard 
@@ -150,7 +150,7 @@ Public Overrides Function InitComplete() As Client.Plugin.Base.AssignedUnit.Read
     Try
 
         'Récupération de l'objet workbook correspondant au fichier source
-        oWorkbook = CType(My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Excel.Application).ActiveWorkbook
+        oWorkbook = My.Component.ApplicationManager.Application.ActiveWorkbook
 
         'Affecte les données des cellules en commentaire
         With workbookManager.CommentCells
@@ -181,7 +181,7 @@ Public Overrides Function InitComplete() As Client.Plugin.Base.AssignedUnit.Read
         Next rank
 
         'Sauvegarde le worbook 
-        CType(My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Excel.Application).ActiveWorkbook.Save()
+        My.Component.ApplicationManager.Application.ActiveWorkbook.Save()
 
     Catch ex1 As WindowsApplicationException
         TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
@@ -306,7 +306,7 @@ Public Overrides Function Test(ByRef result As Client.Plugin.Interfaces.Assigned
     TraceHelp.DebutTrace(Me.GetType.ToString, "Test")
 
     Try
-        oWorkbook = CType(My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Excel.Application).ActiveWorkbook
+        oWorkbook = My.Component.ApplicationManager.Application.ActiveWorkbook
         ' Worksheets(1) skips chart sheets, while Sheets(1) in PreTest does not. The two match
         ' only when the first sheet is a worksheet.
         worksheet = CType(oWorkbook.Worksheets(1), Microsoft.Office.Interop.Excel.Worksheet)

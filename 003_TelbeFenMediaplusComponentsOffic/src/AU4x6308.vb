@@ -836,7 +836,7 @@ Friend Class AU4x6308
                 Dim strCell As String = validation.Formula1.Substring(1)
 
                 'Récupère la plage de la cellule
-                Dim objRange = CType(CType(My.Component.ApplicationManager.Application.ActiveWorkbook, Microsoft.Office.Interop.Excel.Workbook).Sheets(Me.workbookManager.SheetsNames(0)), Microsoft.Office.Interop.Excel.Worksheet).Range(strCell)
+                Dim objRange = CType(My.Component.ApplicationManager.Application.ActiveWorkbook.Sheets(Me.workbookManager.SheetsNames(0)), Microsoft.Office.Interop.Excel.Worksheet).Range(strCell)
 
                 'Vérifie qu'il y a bien sept lignes
                 If objRange.Count <> 7 Then

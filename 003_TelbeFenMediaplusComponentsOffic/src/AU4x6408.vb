@@ -213,7 +213,7 @@ Friend Class AU4x6408
 
             ' Saving fixes the comment on K9 and the G2 selection in the working copy as the
             ' starting state.
-            DirectCast(My.Component.ApplicationManager.Application.ActiveWorkbook, Microsoft.Office.Interop.Excel.Workbook).Save()
+            My.Component.ApplicationManager.Application.ActiveWorkbook.Save()
 
         Catch EnfInitComplete As WindowsApplicationException
             Call TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")

@@ -376,7 +376,7 @@ Friend Class AU4x6411 : Inherits AssignedUnitModel
         Return State
       End If
       ' On contrôle la présence d'un commentaire dans la cellule K9
-      State = My.Component.PreTest.IsCommentOK(CType(Me.Resources, V1.AssignedUnit.ResourceManager), WorkBook, Me.workbookManager.CommentCells)
+      State = My.Component.PreTest.IsCommentOK(Me.Resources, WorkBook, Me.workbookManager.CommentCells)
 
       If Not State.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
@@ -403,14 +403,14 @@ Friend Class AU4x6411 : Inherits AssignedUnitModel
       ' All four result checks cover H4:K8, which is 4 columns by 5 rows, or 20 cells. Emptiness
       ' is checked before validity, type and zero values, so the learner is told about blanks
       ' first.
-      State = My.Component.PreTest.IsEmptyCell(CType(Me.Resources, V1.AssignedUnit.ResourceManager), WorkBook.Sheets.Item(1), New String() {"H4:K8"})
+      State = My.Component.PreTest.IsEmptyCell(Me.Resources, WorkBook.Sheets.Item(1), New String() {"H4:K8"})
       If Not State.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
         Return State
       End If
 
       ' ** Les cellules de résultats : H4 à K8 doivent être valides
-      State = My.Component.PreTest.IsValidCell(CType(Me.Resources, V1.AssignedUnit.ResourceManager), WorkBook.Sheets.Item(1), New String() {"H4:K8"})
+      State = My.Component.PreTest.IsValidCell(Me.Resources, WorkBook.Sheets.Item(1), New String() {"H4:K8"})
 
       If Not State.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
@@ -418,7 +418,7 @@ Friend Class AU4x6411 : Inherits AssignedUnitModel
       End If
 
       ' Les cellules de résultats doivent contenir des nombres
-      State = My.Component.PreTest.TypeCellsOk(CType(Me.Resources, V1.AssignedUnit.ResourceManager), WorkBook.Sheets.Item(1), New String() {"H4:K8"}, "Double", False)
+      State = My.Component.PreTest.TypeCellsOk(Me.Resources, WorkBook.Sheets.Item(1), New String() {"H4:K8"}, "Double", False)
 
       If Not State.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
@@ -426,7 +426,7 @@ Friend Class AU4x6411 : Inherits AssignedUnitModel
       End If
 
       ' Y a t-il une valeur nulle dans une cellule de résultat ? 
-      State = My.Component.PreTest.valueZeroInCells(CType(Me.Resources, V1.AssignedUnit.ResourceManager), WorkBook.Sheets.Item(1), New String() {"H4:K8"})
+      State = My.Component.PreTest.valueZeroInCells(Me.Resources, WorkBook.Sheets.Item(1), New String() {"H4:K8"})
 
       If Not State.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
         TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")

@@ -90,7 +90,7 @@ Friend Class AU4x6701
             TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
             Throw
         Catch ex As Exception
-            Dim we As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " + Me.GetType.ToString, CType(ex, System.Exception))
+            Dim we As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " + Me.GetType.ToString, ex)
             we.ErrorNumber = CInt(Me.enuExceptionNumber.AU4x6701_PreInit_Error)
             Trace.TraceError("Error : " + we.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
@@ -142,7 +142,7 @@ Friend Class AU4x6701
             Throw
 
         Catch ex As Exception
-            Dim we As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " + Me.GetType.ToString, CType(ex, System.Exception))
+            Dim we As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " + Me.GetType.ToString, ex)
             we.ErrorNumber = CInt(Me.enuExceptionNumber.AU4x6701_Init_Error)
             Trace.TraceError("Error : " + we.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString(), "Init")
@@ -221,7 +221,7 @@ Friend Class AU4x6701
             Throw
 
         Catch ex As Exception
-            Dim we As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " + Me.GetType.ToString, CType(ex, System.Exception))
+            Dim we As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " + Me.GetType.ToString, ex)
             we.ErrorNumber = CInt(Me.enuExceptionNumber.AU4x6701_InitComplete_Error)
             Trace.TraceError("Error : " + we.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString(), "InitComplete")
@@ -358,7 +358,7 @@ Friend Class AU4x6701
             Throw
 
         Catch ex As Exception
-            Dim we As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " + Me.GetType.ToString, CType(ex, System.Exception))
+            Dim we As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " + Me.GetType.ToString, ex)
             we.ErrorNumber = CInt(Me.enuExceptionNumber.AU4x6701_PreTest_Error)
             Trace.TraceError("Error : " + we.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
@@ -466,7 +466,7 @@ Friend Class AU4x6701
             Throw
 
         Catch ex As Exception
-            Dim we As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " + Me.GetType.ToString, CType(ex, System.Exception))
+            Dim we As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " + Me.GetType.ToString, ex)
             we.ErrorNumber = CInt(Me.enuExceptionNumber.AU4x6701_Test_Error)
             Trace.TraceError("Error : " + we.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString(), "Test")
@@ -553,7 +553,7 @@ Friend Class AU4x6701
             Throw
 
         Catch ex As Exception
-            Dim we As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " + Me.GetType.ToString, CType(ex, System.Exception))
+            Dim we As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " + Me.GetType.ToString, ex)
             we.ErrorNumber = CInt(Me.enuExceptionNumber.AU4x6701_TestComplete_Error)
             Trace.TraceError("Error : " + we.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
@@ -635,7 +635,7 @@ Friend Class AU4x6701
             Throw
 
         Catch ex As Exception
-            Dim we As New WindowsApplicationException(String.Concat(New String() {"Une erreur est survenue dans la fonction typeCellsOk"}), CType(ex, System.Exception))
+            Dim we As New WindowsApplicationException(String.Concat(New String() {"Une erreur est survenue dans la fonction typeCellsOk"}), ex)
             we.ErrorNumber = CInt(Me.enuExceptionNumber.AU4x6701_ContentCellsOk_Error)
             Trace.TraceError("Error : " + we.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString(), "ContentCellsOk")

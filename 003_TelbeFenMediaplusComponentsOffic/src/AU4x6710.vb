@@ -144,7 +144,7 @@ Friend Class AU4x6710
         Try
 
             'On sauvegarde l'handle du fichier de travail
-            book = CType(My.Component.ApplicationManager.Application.ActiveWorkbook, Microsoft.Office.Interop.Excel.Workbook)
+            book = My.Component.ApplicationManager.Application.ActiveWorkbook
 
             ' Enregistrement de la liste des commentaires à vérifier
             workbookManager.CommentCells.Add(New KeyValuePair(Of Integer, String)(1, "L20"))
@@ -327,7 +327,7 @@ Friend Class AU4x6710
 
         Try
             'On sauvegarde l'handle du fichier de travail
-            book = CType(My.Component.ApplicationManager.Application.ActiveWorkbook, Microsoft.Office.Interop.Excel.Workbook)
+            book = My.Component.ApplicationManager.Application.ActiveWorkbook
             sheet = DirectCast(book.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet)
             cell = sheet.Range("H4")
             ' The order matters: a cell without a formula gets A before any error value is

@@ -314,7 +314,7 @@ Friend Class AU4x8109
 
         TraceHelp.DebutTrace(Me.GetType().ToString, "Test")
         Try
-            range = CType(CType(My.Component.ApplicationManager.Application.ActiveWorkbook, Microsoft.Office.Interop.Excel.Workbook).Sheets(1), Microsoft.Office.Interop.Excel.Worksheet).Range("A13")
+            range = CType(My.Component.ApplicationManager.Application.ActiveWorkbook.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet).Range("A13")
             ' Error values are caught before Value is read, so an error cell gets response B
             ' instead of reaching the text comparison.
             If zCommon.IsXLCVErr(range) Then

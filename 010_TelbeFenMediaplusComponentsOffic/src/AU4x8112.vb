@@ -399,7 +399,7 @@ Friend Class AU4x8112
         Try
             ' Reads E5 on sheet 1 of whichever workbook is active. This relies on PreTest having
             ' confirmed that the working file is the active workbook before Test runs.
-            oRange = CType(CType(My.Component.ApplicationManager.Application.ActiveWorkbook, Microsoft.Office.Interop.Excel.Workbook).Sheets(1), Microsoft.Office.Interop.Excel.Worksheet).Range("E5")
+            oRange = CType(My.Component.ApplicationManager.Application.ActiveWorkbook.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet).Range("E5")
 
             '//////////////////////////////////////////////////////////////////////////////////////////////
             '// Vérification de la valeur de la cellule (Not Empty)

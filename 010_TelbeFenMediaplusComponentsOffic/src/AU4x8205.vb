@@ -132,11 +132,11 @@ Friend Class AU4x8205
             Base.Component.FileSystem.FileCopy(oFoldersInfos)
 
             'Open the fileworkbook
-            Dim oWorkbook As Workbook = CType(My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Excel.Application).Workbooks.Open(Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")))
+            Dim oWorkbook As Workbook = My.Component.ApplicationManager.Application.Workbooks.Open(Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")))
             oWorkbook.Activate()
 
             If Not oWorkbook Is Nothing Then
-                CType(My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Excel.Application).ActiveWindow.WindowState = XlWindowState.xlMaximized
+                My.Component.ApplicationManager.Application.ActiveWindow.WindowState = XlWindowState.xlMaximized
             End If
 
             'Masquage des barres d omutils et ruban
@@ -167,7 +167,7 @@ Friend Class AU4x8205
 
         TraceHelp.DebutTrace(Me.GetType.ToString, "InitComplete")
         Try
-            myWorkbook = CType(My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Excel.Application).ActiveWorkbook
+            myWorkbook = My.Component.ApplicationManager.Application.ActiveWorkbook
 
             'Create comments on worksheet
             With oWorkbookManager.CommentCells
@@ -203,17 +203,17 @@ Friend Class AU4x8205
 
             'Step-1 : define Name
             'Select cell
-            mySheet = CType(CType(My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Excel.Application).ActiveWorkbook.Sheets(1), Worksheet)
+            mySheet = CType(My.Component.ApplicationManager.Application.ActiveWorkbook.Sheets(1), Worksheet)
             myRange = mySheet.Range("H1:I1")
 
             'Set the name
-            CType(CType(My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Excel.Application).ActiveWorkbook, Workbook).Names.Add("JALRALOR", myRange, False)
+            CType(My.Component.ApplicationManager.Application.ActiveWorkbook, Workbook).Names.Add("JALRALOR", myRange, False)
 
             'Step-2 : save the value of this cell in collection
             oWorkbookManager.CellsReferenceText.Add(New KeyValuePair(Of String, String)("H1", mySheet.Range("H1").Text.ToString()))
 
             'Step-3 : Save excel file
-            CType(My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Excel.Application).ActiveWorkbook.Save()
+            My.Component.ApplicationManager.Application.ActiveWorkbook.Save()
 
         Catch ex As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
@@ -360,12 +360,12 @@ Friend Class AU4x8205
         ' reports that grading ran; the outcome is carried in result.
         result = New Interfaces.AssignedUnit.Result()
 
-        myWorkbook = CType(My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Excel.Application).ActiveWorkbook
+        myWorkbook = My.Component.ApplicationManager.Application.ActiveWorkbook
 
         TraceHelp.DebutTrace(Me.GetType.ToString, "Test")
         Try
             'A1 cell
-            mySheet = CType(CType(My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Excel.Application).ActiveWorkbook.Sheets(1), Worksheet)
+            mySheet = CType(My.Component.ApplicationManager.Application.ActiveWorkbook.Sheets(1), Worksheet)
             myCurrentRangeCell = mySheet.Range("A1")
 
             'verify A1 cell format

@@ -179,7 +179,7 @@ Friend Class AU4x8409
 
             ' The workbook is saved after the comment, active cell and reference values are
             ' set up.
-            CType(My.Component.ApplicationManager.Application.ActiveWorkbook, Microsoft.Office.Interop.Excel.Workbook).Save()
+            My.Component.ApplicationManager.Application.ActiveWorkbook.Save()
 
         Catch excepMedia As Common.Exceptions.WindowsApplicationException
             Tools.TraceHelp.FinTrace(Me.GetType().ToString(), FUNCTION_NAME_AS_STRING)

@@ -337,7 +337,7 @@ Friend Class AU4x8410
         Try
             ' This uses the active workbook rather than the working file path. It relies on
             ' PreTest having confirmed, through IsWorkBookActive, that the working file is active.
-            sheet = DirectCast(DirectCast(My.Component.ApplicationManager.Application.ActiveWorkbook, Microsoft.Office.Interop.Excel.Workbook).Sheets(1), Microsoft.Office.Interop.Excel.Worksheet)
+            sheet = DirectCast(My.Component.ApplicationManager.Application.ActiveWorkbook.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet)
 
             ' The chart must have exactly five series. Fewer or more gives a score of 0 with the
             ' SRF message. This check also runs before SeriesCollection(5) is read, so that index

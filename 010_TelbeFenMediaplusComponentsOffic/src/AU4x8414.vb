@@ -379,7 +379,7 @@ Friend Class AU4x8414
             ' IsWorkBookActive having confirmed that the working file is active. L4:L7 is the
             ' expected location: one sparkline per row, e.g. L4 drawn from H4:K4 and L7 from
             ' H7:K7.
-            r = DirectCast(DirectCast(My.Component.ApplicationManager.Application.ActiveWorkbook, Microsoft.Office.Interop.Excel.Workbook).Sheets.Item(1), Microsoft.Office.Interop.Excel.Worksheet).Range("L4:L7")
+            r = DirectCast(My.Component.ApplicationManager.Application.ActiveWorkbook.Sheets.Item(1), Microsoft.Office.Interop.Excel.Worksheet).Range("L4:L7")
 
             ' Vérifie s'il existe des sparklines.
             If r.SparklineGroups.Count = 0 Then

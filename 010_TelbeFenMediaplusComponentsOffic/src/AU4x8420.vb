@@ -183,7 +183,7 @@ Friend Class AU4x8420
             Next
 
             ' Sauvegarde le WorkBook
-            CType(My.Component.ApplicationManager.Application.ActiveWorkbook, Microsoft.Office.Interop.Excel.Workbook).Save()
+            My.Component.ApplicationManager.Application.ActiveWorkbook.Save()
 
         Catch objWindowsApplicationException As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString, "InitComplete")
@@ -338,7 +338,7 @@ Friend Class AU4x8420
 
         Try
             'Compare si le Shape est un WordArt
-            objShape = CType(CType(My.Component.ApplicationManager.Application.ActiveWorkbook, Microsoft.Office.Interop.Excel.Workbook).Sheets(1), Microsoft.Office.Interop.Excel.Worksheet).Shapes.Item(workbookManager.Shape.Item(0).Key)
+            objShape = CType(My.Component.ApplicationManager.Application.ActiveWorkbook.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet).Shapes.Item(workbookManager.Shape.Item(0).Key)
 
             Dim objLayoutType As Integer
             ' This inner Try turns any failure to read the preset into a zero score with the

@@ -240,7 +240,7 @@ Friend Class AU4x8509
         result = New TelbeFen.Mediaplus.Client.Plugin.Interfaces.AssignedUnit.Result
         ' These lines run before the Try, so an exception here is not wrapped and gets no
         ' phase error number.
-        Dim workBook As Microsoft.Office.Interop.Excel.Workbook = CType(My.Component.ApplicationManager.Application.ActiveWorkbook, Microsoft.Office.Interop.Excel.Workbook)
+        Dim workBook As Microsoft.Office.Interop.Excel.Workbook = My.Component.ApplicationManager.Application.ActiveWorkbook
         Dim workSheet As Microsoft.Office.Interop.Excel.Worksheet = CType(workBook.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet)
 
         TraceHelp.DebutTrace(Me.GetType.ToString, "Test")

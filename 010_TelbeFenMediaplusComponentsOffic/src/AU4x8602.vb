@@ -216,7 +216,7 @@ Friend Class AU4x8602
             Next
 
             ' Sauvegarde du fichier
-            DirectCast(My.Component.ApplicationManager.Application.ActiveWorkbook, Microsoft.Office.Interop.Excel.Workbook).Save()
+            My.Component.ApplicationManager.Application.ActiveWorkbook.Save()
 
         Catch ex As WindowsApplicationException
             outils.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")

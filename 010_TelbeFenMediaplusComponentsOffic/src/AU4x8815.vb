@@ -409,7 +409,7 @@ Friend Class AU4x8815
         ' confirmed that the working workbook is the active one.
         Try
             'Test de vérification
-            If CType(My.Component.ApplicationManager.Application.ActiveWorkbook, Microsoft.Office.Interop.Excel.Workbook).Final = False Then
+            If My.Component.ApplicationManager.Application.ActiveWorkbook.Final = False Then
                 ' A workbook that is not marked as final still returns RS_Ok. The failure is
                 ' carried only in the score and the message.
                 result.Score = 0

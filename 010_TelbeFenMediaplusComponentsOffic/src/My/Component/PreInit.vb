@@ -123,7 +123,7 @@ Namespace My.Component
                 ApplicationManager.SetCurrentThreadCulture()
 
                 'Fermeture de tous les documents
-                For Each objWorkbook As Workbook In CType(ApplicationManager.Application, Microsoft.Office.Interop.Excel.Application).Workbooks
+                For Each objWorkbook As Workbook In ApplicationManager.Application.Workbooks
                     ' This runs whether the application was just created or was already alive.
                     ' Close is called with no SaveChanges argument.
                     objWorkbook.Close()
@@ -168,8 +168,8 @@ Namespace My.Component
             Dim userParam As New UserParameters
             TraceHelp.DebutTrace("PreInit", "SaveUserParameters")
             Try
-                userParam.InitialDefaultFilePath = CType(ApplicationManager.Application, Microsoft.Office.Interop.Excel.Application).DefaultFilePath
-                userParam.CommentStatus = CType(ApplicationManager.Application, Microsoft.Office.Interop.Excel.Application).DisplayCommentIndicator
+                userParam.InitialDefaultFilePath = ApplicationManager.Application.DefaultFilePath
+                userParam.CommentStatus = ApplicationManager.Application.DisplayCommentIndicator
 
                 TraceHelp.FinTrace("PreInit", "SaveUserParameters", "OK")
                 Return userParam
@@ -382,9 +382,9 @@ Namespace My.Component
                 ' AddIns2 is indexed from 1. An empty collection skips the loop and ends in
                 ' ShowDialogAndExit. The first add-in named solver.xlam wins, compared without
                 ' regard to case.
-                For indexComplement As Integer = 1 To CType(CType(ApplicationManager.Application, Microsoft.Office.Interop.Excel.Application).AddIns2.Count, Integer)
-                    If (CType(ApplicationManager.Application, Microsoft.Office.Interop.Excel.Application).AddIns2(indexComplement).Name.ToLower() = "solver.xlam") Then
-                        solverObject = CType(CType(ApplicationManager.Application, Microsoft.Office.Interop.Excel.Application).AddIns2(indexComplement), AddIn)
+                For indexComplement As Integer = 1 To CType(ApplicationManager.Application.AddIns2.Count, Integer)
+                    If (ApplicationManager.Application.AddIns2(indexComplement).Name.ToLower() = "solver.xlam") Then
+                        solverObject = CType(ApplicationManager.Application.AddIns2(indexComplement), AddIn)
                         Exit For
                     End If
                 Next

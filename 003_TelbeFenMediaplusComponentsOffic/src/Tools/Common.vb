@@ -305,7 +305,6 @@ Namespace Tools
             Return formula
         End Function
 
-        'Issue 77041
         Public Function safeSubstring(ByVal text As String, ByVal startIndex As Integer, ByVal length As Integer) As String
             Dim res As String
 

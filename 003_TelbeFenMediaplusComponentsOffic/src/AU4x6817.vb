@@ -428,7 +428,6 @@ Friend Class AU4x6817
         Dim windowWithName As New PropertyCondition(AutomationElement.NameProperty, name)
         Dim windowWithType As New PropertyCondition(AutomationElement.ControlTypeProperty, type)
         Dim windObjCondition As New AndCondition(windowWithType, windowWithName)
-        Dim windowSearch As AutomationElement = root.FindFirst(TreeScope.Descendants, windObjCondition)
-        Return windowSearch
+        Return root.FindFirst(TreeScope.Descendants, windObjCondition)
     End Function
 End Class

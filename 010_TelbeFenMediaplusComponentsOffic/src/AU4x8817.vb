@@ -470,8 +470,7 @@ Friend Class AU4x8817
         Dim propTypeCondition As New System.Windows.Automation.PropertyCondition(AutomationElement.ControlTypeProperty, type)
         Dim andCondition As New AndCondition(propTypeCondition, propNameCondition)
 
-        Dim prmiAutomationElement As AutomationElement = root.FindFirst(TreeScope.Descendants, andCondition)
-        Return prmiAutomationElement
+        Return root.FindFirst(TreeScope.Descendants, andCondition)
     End Function
 
     Private Function GetStopRecordingButton() As AutomationElement
@@ -546,8 +545,7 @@ Friend Class AU4x8817
             Dim scope As TreeScope = CType(IIf(childrenScope, TreeScope.Children, TreeScope.Descendants), TreeScope)
             Dim andCondition As AndCondition = New AndCondition(conditions.ToArray)
             With root
-                Dim result As AutomationElement = .FindFirst(scope, andCondition)
-                Return result
+                Return .FindFirst(scope, andCondition)
             End With
         Catch ex As Exception
             Return Nothing
@@ -583,8 +581,7 @@ Friend Class AU4x8817
             Dim scope As TreeScope = CType(IIf(childrenScope, TreeScope.Children, TreeScope.Descendants), TreeScope)
             Dim andCondition As AndCondition = New AndCondition(conditions.ToArray)
             With root
-                Dim result As AutomationElementCollection = .FindAll(scope, andCondition)
-                Return result
+                Return .FindAll(scope, andCondition)
             End With
         Catch ex As Exception
 

@@ -506,7 +506,7 @@ Friend Class AU4x6105
             Or Not CInt(cellA2.HorizontalAlignment) = WordApp.XlHAlign.xlHAlignGeneral _
             Or Not CInt(cellA2.VerticalAlignment) = WordApp.XlVAlign.xlVAlignBottom _
             Or cellA2.WrapText.Equals(True) _
-            Or Not CInt(cellA2.Orientation) = -4128 Then
+            Or Not CInt(cellA2.Orientation) = Microsoft.Office.Interop.Excel.XlOrientation.xlHorizontal Then
                 'END TRACE
                 TraceHelp.FinTrace(Me.GetType.ToString(), "CheckA2Format", "False")
                 Return False

@@ -125,7 +125,7 @@ Friend Class AU4x6417
         If Not (Workbook Is Nothing) Then
           ' -4137 is the Excel value of xlMaximized, so the working file's window opens maximized
           ' for the learner.
-          My.Component.ApplicationManager.Application.ActiveWindow.WindowState = -4137
+          My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Microsoft.Office.Interop.Excel.XlWindowState.xlMaximized
         End If
         My.Component.Init.FinalTasks(Paths.WorkingFolder(Me.Resources))
 

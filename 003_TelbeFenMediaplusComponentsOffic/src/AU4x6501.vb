@@ -123,7 +123,7 @@ Friend Class AU4x6501
             d.Activate()
 
             If d IsNot Nothing Then
-                My.Component.ApplicationManager.Application.ActiveWindow.WindowState = -4137 'xlMinimized
+                My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Microsoft.Office.Interop.Excel.XlWindowState.xlMaximized
             End If
 
             'Tâches communes - fermeture des fichiers ouverts

@@ -196,7 +196,7 @@ Friend Class AU4x6502
             ' workbook when that phase runs.
             objWBDestination.Activate()
 
-            If Not objWBDestination Is Nothing Then My.Component.ApplicationManager.Application.ActiveWindow.WindowState = -4137
+            If Not objWBDestination Is Nothing Then My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Microsoft.Office.Interop.Excel.XlWindowState.xlMaximized
 
             My.Component.Init.FinalTasks(Me.Paths.WorkingFolder(Me.Resources))
 

@@ -109,7 +109,7 @@ Friend Class AU4x6608
       wb.Activate()
       If wb IsNot Nothing Then
         ' -4137 is the Excel constant for a maximized window (xlMaximized).
-        My.Component.ApplicationManager.Application.ActiveWindow.WindowState = -4137
+        My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Microsoft.Office.Interop.Excel.XlWindowState.xlMaximized
       End If
       '......................................................................................................
       My.Component.Init.FinalTasks(Paths.WorkingFolder(Resources))

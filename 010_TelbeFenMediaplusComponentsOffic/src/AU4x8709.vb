@@ -104,7 +104,7 @@ Friend Class AU4x8709
             Dim objWorkbook As Microsoft.Office.Interop.Excel.Workbook = My.Component.ApplicationManager.Application.Workbooks.Open(Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")))
             objWorkbook.Activate()
             If (Not (objWorkbook) Is Nothing) Then
-                My.Component.ApplicationManager.Application.ActiveWindow.WindowState = -4137 'xlNormal
+                My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Microsoft.Office.Interop.Excel.XlWindowState.xlMaximized
             End If
 
             My.Component.Init.FinalTasks(Me.Paths(Me.Resources))

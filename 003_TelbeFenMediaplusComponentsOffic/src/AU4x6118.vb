@@ -357,9 +357,9 @@ Friend Class AU4x6118
 
             ' HorizontalAlignment on a multi-cell range returns DBNull when the cells do not
             ' all share one alignment, so a partly centered row fails here. OrElse stops
-            ' before the CType, which would throw on DBNull. -4108 is Excel's xlHAlignCenter,
+            ' before the CType, which would throw on DBNull. Only xlHAlignCenter passes,
             ' so any other uniform alignment, such as left or right, also fails.
-            If range.HorizontalAlignment Is DBNull.Value OrElse CType(range.HorizontalAlignment, Integer) <> -4108 Then
+            If range.HorizontalAlignment Is DBNull.Value OrElse CType(range.HorizontalAlignment, Integer) <> Microsoft.Office.Interop.Excel.XlHAlign.xlHAlignCenter Then
                 ' A wrong answer is a normal outcome, not an error: the score is 0, but the
                 ' state returned is still Ok.
                 result.Score = 0

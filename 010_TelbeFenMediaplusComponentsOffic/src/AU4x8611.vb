@@ -565,7 +565,7 @@ Friend Class AU4x8611
             End If
 
             ' Vérifie : Calcul effectué par le tableau croisé est bien la "Somme"
-            If CInt(DirectCast(xlPivotTable.DataFields(1), XL.PivotField).[Function]) <> -4157 Then
+            If CInt(DirectCast(xlPivotTable.DataFields(1), XL.PivotField).[Function]) <> XL.XlConsolidationFunction.xlSum Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_F")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_F")

@@ -345,7 +345,7 @@ Friend Class AU4x8709
                 Next
             End If
 
-            If objWorkSheet.ConsolidationFunction <> -4157 Then ' xlMax
+            If objWorkSheet.ConsolidationFunction <> Microsoft.Office.Interop.Excel.XlConsolidationFunction.xlSum Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_D")
                 TraceHelp.FinTrace(Me.GetType().ToString(), strMethodName, "Html_Response_D")

@@ -169,13 +169,13 @@ Public Class AccessibleDialog
     ''' </summary>
     Public Function getAccessibleChildByName(ByVal hwnd As IntPtr, ByVal lTypeObject As OBJID, ByVal sControlName As String, ByVal eTypeControl As AccessibleUIItemType) As IAccessible
 
-        Dim piAccessibleObjectFromCennecio As IAccessible
+        Dim piAccessibleObjectFromWindow As IAccessible
         Dim piChildsList As Object()
 
         TraceHelp.DebutTrace(Me.[GetType]().ToString(), "getAccessibleChildByName")
-        piAccessibleObjectFromCennecio = getAccessibleObjectFromWindow(hwnd, lTypeObject)
+        piAccessibleObjectFromWindow = getAccessibleObjectFromWindow(hwnd, lTypeObject)
         ' récupération dela liste des enfants
-        piChildsList = getAccessibleChildrenList(piAccessibleObjectFromCennecio)
+        piChildsList = getAccessibleChildrenList(piAccessibleObjectFromWindow)
         ' getChildinList exits at once when piogetChildControl is set, so the field must be
         ' cleared here. Otherwise a later call would return the element found by the previous one.
         piogetChildControl = Nothing

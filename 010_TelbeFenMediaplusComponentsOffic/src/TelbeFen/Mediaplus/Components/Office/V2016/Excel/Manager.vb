@@ -149,12 +149,12 @@ Public Class Manager
     ''' <remarks>En bonne pratique de cloture</remarks>
     Protected Overrides Sub Dispose(ByVal disposing As Boolean)
         Dim pathFile As String
-        Dim tempEstimation As String
+        Dim themeFileName As String
 
-        tempEstimation = String.Empty
+        themeFileName = String.Empty
         ' The theme name is read through ApplicationManager, so it has to be computed before
         ' ApplicationManager is disposed below.
-        tempEstimation = ResourceManager.GetOfficeThemeName(ApplicationManager.GetUILanguage) & ".thmx"
+        themeFileName = ResourceManager.GetOfficeThemeName(ApplicationManager.GetUILanguage) & ".thmx"
 
         MyBase.Dispose(disposing)
         ApplicationManager.Dispose()
@@ -162,7 +162,7 @@ Public Class Manager
         ' the theme file is attempted.
         pathFile = IO.Path.Combine(Me.Paths.AppDataTemplatePath, "Charts\JALRALOR.crtx")
         DeleteFile(pathFile)
-        pathFile = IO.Path.Combine(Me.Paths.ThemePath, tempEstimation)
+        pathFile = IO.Path.Combine(Me.Paths.ThemePath, themeFileName)
         DeleteFile(pathFile)
 
     End Sub

@@ -123,12 +123,12 @@ Friend Class AU4x6407
             Throw
 
         Catch ex As Exception
-            Dim th As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
-            th.ErrorNumber = enuExceptionNumber.AU4x6407_PreInit_Error
-            Trace.TraceError("Error : " & th.ToString())
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x6407_PreInit_Error
+            Trace.TraceError("Error : " & newEx.ToString())
 
             TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
-            Throw th
+            Throw newEx
 
         End Try
 
@@ -177,11 +177,11 @@ Friend Class AU4x6407
             Throw
 
         Catch ex As Exception
-            Dim th As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            th.ErrorNumber = enuExceptionNumber.AU4x6407_Init_Error
-            Trace.TraceError("Error : " & th.ToString())
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x6407_Init_Error
+            Trace.TraceError("Error : " & newEx.ToString())
             TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
-            Throw th
+            Throw newEx
 
         Finally
 
@@ -237,11 +237,11 @@ Friend Class AU4x6407
                 Throw
 
             Catch ex As Exception
-                Dim th As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-                th.ErrorNumber = enuExceptionNumber.AU4x6407_InitComplete_Error
-                Trace.TraceError("Error : " & th.ToString())
+                Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+                newEx.ErrorNumber = enuExceptionNumber.AU4x6407_InitComplete_Error
+                Trace.TraceError("Error : " & newEx.ToString())
                 TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
-                Throw th
+                Throw newEx
 
             End Try
 
@@ -359,11 +359,11 @@ Friend Class AU4x6407
             Throw
 
         Catch ex As Exception
-            Dim th As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
-            th.ErrorNumber = enuExceptionNumber.AU4x6407_PreTest_Error
-            Trace.TraceError("Error : " & th.ToString())
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x6407_PreTest_Error
+            Trace.TraceError("Error : " & newEx.ToString())
             TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
-            Throw th
+            Throw newEx
 
         Finally
 
@@ -405,11 +405,11 @@ Friend Class AU4x6407
             Throw
 
         Catch ex As Exception
-            Dim th As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
-            th.ErrorNumber = enuExceptionNumber.AU4x6407_Test_Error
-            Trace.TraceError("Error : " & th.ToString())
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x6407_Test_Error
+            Trace.TraceError("Error : " & newEx.ToString())
             TraceHelp.FinTrace(Me.GetType().ToString(), "Test")
-            Throw th
+            Throw newEx
 
         Finally
             ' Runs on every exit, including the early returns above, so each Test consumes the
@@ -482,11 +482,11 @@ Friend Class AU4x6407
             Throw
 
         Catch ex As Exception
-            Dim th As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
-            th.ErrorNumber = enuExceptionNumber.AU4x6407_TestComplete_Error
-            Trace.TraceError("Error : " & th.ToString())
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x6407_TestComplete_Error
+            Trace.TraceError("Error : " & newEx.ToString())
             TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
-            Throw th
+            Throw newEx
         End Try
 
         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
@@ -527,11 +527,11 @@ Friend Class AU4x6407
             TraceHelp.FinTrace(Me.GetType().ToString(), "hasLegend")
             Throw
         Catch ex As Exception
-            Dim th As New WindowsApplicationException("Une erreur est survenue durant la vérification de la fonction LabelOK du point : " & Me.GetType.ToString(), ex)
-            th.ErrorNumber = enuExceptionNumber.AU4x6407_hasLegend_Error
-            Trace.TraceError("Error : " & th.ToString())
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la vérification de la fonction LabelOK du point : " & Me.GetType.ToString(), ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x6407_hasLegend_Error
+            Trace.TraceError("Error : " & newEx.ToString())
             TraceHelp.FinTrace(Me.GetType().ToString(), "hasLegend")
-            Throw th
+            Throw newEx
         Finally
         End Try
 

@@ -91,17 +91,17 @@ Friend Class AU4x6809
             'Taches propres à l'unité d'affectation      
             Me.userParameters = My.Component.PreInit.SaveUserParameters()
 
-        Catch wine As WindowsApplicationException
+        Catch ex As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
             ' The exception is rethrown as is, so an error number set deeper is kept. Only
             ' other exceptions are wrapped below with this phase's own number.
             Throw
         Catch ex As Exception
-            Dim wine As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType().ToString, ex)
-            wine.ErrorNumber = enuExceptionNumber.AU4x6809_PreInit_Error
-            Trace.TraceError("Error : " & wine.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType().ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x6809_PreInit_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
-            Throw wine
+            Throw newEx
         End Try
 
         TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
@@ -136,15 +136,15 @@ Friend Class AU4x6809
 
             My.Component.Init.FinalTasks(Me.Paths(Me.Resources))
 
-        Catch wine As WindowsApplicationException
+        Catch ex As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString, "Init")
             Throw
         Catch ex As Exception
-            Dim wine As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString, ex)
-            wine.ErrorNumber = enuExceptionNumber.AU4x6809_Init_Error
-            Trace.TraceError("Error : " & wine.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x6809_Init_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType().ToString, "Init")
-            Throw wine
+            Throw newEx
         Finally
             workbook = Nothing
             fiSource = Nothing
@@ -199,15 +199,15 @@ Friend Class AU4x6809
             'Sauvegarde du fichier
             workbook.Save()
 
-        Catch wine As WindowsApplicationException
+        Catch ex As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString, "InitComplete")
             Throw
         Catch ex As Exception
-            Dim wine As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString, ex)
-            wine.ErrorNumber = enuExceptionNumber.AU4x6809_InitComplete_Error
-            Trace.TraceError("Error : " & wine.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x6809_InitComplete_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType().ToString, "InitComplete")
-            Throw wine
+            Throw newEx
         Finally
             workbook = Nothing
         End Try
@@ -280,15 +280,15 @@ Friend Class AU4x6809
                 Return rs
             End If
 
-        Catch wine As WindowsApplicationException
+        Catch ex As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
             Throw
         Catch ex As Exception
-            Dim wine As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType().ToString, ex)
-            wine.ErrorNumber = enuExceptionNumber.AU4x6809_PreTest_Error
-            Trace.TraceError("Error : " & wine.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType().ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x6809_PreTest_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
-            Throw wine
+            Throw newEx
         Finally
             workBook = Nothing
         End Try
@@ -353,15 +353,15 @@ Friend Class AU4x6809
             result.Message = Resources.HtmlWellDone
 
 
-        Catch wine As WindowsApplicationException
+        Catch ex As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString, "Test")
             Throw
         Catch ex As Exception
-            Dim wine As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType().ToString, ex)
-            wine.ErrorNumber = enuExceptionNumber.AU4x6809_Test_Error
-            Trace.TraceError("Error : " & wine.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType().ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x6809_Test_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType().ToString, "Test")
-            Throw wine
+            Throw newEx
         Finally
             workBook = Nothing
             properties = Nothing
@@ -420,15 +420,15 @@ Friend Class AU4x6809
                 Return rs
             End If
 
-        Catch wine As WindowsApplicationException
+        Catch ex As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
             Throw
         Catch ex As Exception
-            Dim wine As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType().ToString, ex)
-            wine.ErrorNumber = enuExceptionNumber.AU4x6809_TestComplete_Error
-            Trace.TraceError("Error : " & wine.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType().ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x6809_TestComplete_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
-            Throw wine
+            Throw newEx
         Finally
             ' This runs on every exit, including early returns and errors. After TestComplete,
             ' this instance no longer holds the recorded sheets, comments and active cells.
@@ -468,15 +468,15 @@ Friend Class AU4x6809
                     Return True
                 End If
             Next i
-        Catch wine As WindowsApplicationException
+        Catch ex As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString, "IsFindNameCustomProperty")
             Throw
         Catch ex As Exception
-            Dim wine As New WindowsApplicationException("Une erreur est survenue la vérification de la fonction NameCustomProperty du point : " & Me.GetType().ToString, ex)
-            wine.ErrorNumber = enuExceptionNumber.AU4x6809_IsFindNameCustomProperty_Error
-            Trace.TraceError("Error : " & wine.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue la vérification de la fonction NameCustomProperty du point : " & Me.GetType().ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x6809_IsFindNameCustomProperty_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType().ToString, "IsFindNameCustomProperty")
-            Throw wine
+            Throw newEx
         Finally
             item = Nothing
             name = Nothing

@@ -91,11 +91,11 @@ Friend Class AU4x8113
             Throw
         Catch ex As Exception
             'Erreur(s) lors de la sauvegarde et positionnement sur les paramètres
-            Dim eve As New WindowsApplicationException(("Une erreur est survenue durant la phase de pré - initialisation de la classe : " + Me.GetType.ToString), ex)
-            eve.ErrorNumber = CInt(enuExceptionNumber.AU4x8113_PreInit_Error)
-            System.Diagnostics.Trace.TraceError(("Error : " + eve.ToString))
+            Dim newEx As New WindowsApplicationException(("Une erreur est survenue durant la phase de pré - initialisation de la classe : " + Me.GetType.ToString), ex)
+            newEx.ErrorNumber = CInt(enuExceptionNumber.AU4x8113_PreInit_Error)
+            System.Diagnostics.Trace.TraceError(("Error : " + newEx.ToString))
             Tools.TraceHelp.FinTrace(MyBase.[GetType].ToString(), "PreInit")
-            Throw eve
+            Throw newEx
         End Try
         Tools.TraceHelp.FinTrace(MyBase.[GetType].ToString(), "PreInit")
         Return MyBase.PreInit()
@@ -138,11 +138,11 @@ Friend Class AU4x8113
             Tools.TraceHelp.FinTrace(MyBase.[GetType].ToString(), "Init")
             Throw
         Catch ex As Exception
-            Dim eve As New WindowsApplicationException(("Une erreur est survenue durant la phase d'initialisation de la classe : " + Me.GetType.ToString), ex)
-            eve.ErrorNumber = CInt(enuExceptionNumber.AU4x8113_Init_Error)
-            System.Diagnostics.Trace.TraceError(("Error : " + eve.ToString))
+            Dim newEx As New WindowsApplicationException(("Une erreur est survenue durant la phase d'initialisation de la classe : " + Me.GetType.ToString), ex)
+            newEx.ErrorNumber = CInt(enuExceptionNumber.AU4x8113_Init_Error)
+            System.Diagnostics.Trace.TraceError(("Error : " + newEx.ToString))
             Tools.TraceHelp.FinTrace(MyBase.[GetType].ToString(), "Init")
-            Throw eve
+            Throw newEx
         Finally
             ' The finally block clears the local reference on every exit path, including when an
             ' exception is thrown.
@@ -229,11 +229,11 @@ Friend Class AU4x8113
             Tools.TraceHelp.FinTrace(MyBase.[GetType].ToString(), "InitComplete")
             Throw
         Catch ex As Exception
-            Dim eve As New WindowsApplicationException(("Une erreur est survenue durant la phase d'initialisation de la classe : " + Me.GetType.ToString), ex)
-            eve.ErrorNumber = CInt(enuExceptionNumber.AU4x8113_InitComplete_Error)
-            System.Diagnostics.Trace.TraceError(("Error : " + eve.ToString))
+            Dim newEx As New WindowsApplicationException(("Une erreur est survenue durant la phase d'initialisation de la classe : " + Me.GetType.ToString), ex)
+            newEx.ErrorNumber = CInt(enuExceptionNumber.AU4x8113_InitComplete_Error)
+            System.Diagnostics.Trace.TraceError(("Error : " + newEx.ToString))
             Tools.TraceHelp.FinTrace(MyBase.[GetType].ToString(), "InitComplete")
-            Throw eve
+            Throw newEx
         Finally
             ' This clears the local COM reference whether the phase succeeds or throws.
             workbook = Nothing
@@ -381,11 +381,11 @@ Friend Class AU4x8113
             Tools.TraceHelp.FinTrace(MyBase.[GetType].ToString(), "PreTest")
             Throw
         Catch ex As Exception
-            Dim eve As New WindowsApplicationException(("Une erreur est survenue durant la phase de pré-test de la classe : " + Me.GetType.ToString), ex)
-            eve.ErrorNumber = CInt(enuExceptionNumber.AU4x8113_PreTest_Error)
-            System.Diagnostics.Trace.TraceError(("Error : " + eve.ToString))
+            Dim newEx As New WindowsApplicationException(("Une erreur est survenue durant la phase de pré-test de la classe : " + Me.GetType.ToString), ex)
+            newEx.ErrorNumber = CInt(enuExceptionNumber.AU4x8113_PreTest_Error)
+            System.Diagnostics.Trace.TraceError(("Error : " + newEx.ToString))
             Tools.TraceHelp.FinTrace(MyBase.[GetType].ToString(), "PreTest")
-            Throw eve
+            Throw newEx
         Finally
             workbook = Nothing
         End Try
@@ -468,11 +468,11 @@ Friend Class AU4x8113
             Tools.TraceHelp.FinTrace(MyBase.GetType().ToString(), "Test")
             Throw
         Catch ex As Exception
-            Dim eve As New WindowsApplicationException(("Une erreur est survenue durant la phase de test de la classe : " + Me.GetType.ToString), ex)
-            eve.ErrorNumber = CInt(enuExceptionNumber.AU4x8113_Test_Error)
-            System.Diagnostics.Trace.TraceError(("Error : " + eve.ToString))
+            Dim newEx As New WindowsApplicationException(("Une erreur est survenue durant la phase de test de la classe : " + Me.GetType.ToString), ex)
+            newEx.ErrorNumber = CInt(enuExceptionNumber.AU4x8113_Test_Error)
+            System.Diagnostics.Trace.TraceError(("Error : " + newEx.ToString))
             Tools.TraceHelp.FinTrace(MyBase.GetType().ToString(), "Test")
-            Throw eve
+            Throw newEx
         Finally
             ' The worksheet and range references are cleared on every exit path, including the
             ' early returns for a wrong answer.
@@ -568,11 +568,11 @@ Friend Class AU4x8113
             Tools.TraceHelp.FinTrace(MyBase.[GetType].ToString(), "TestComplete")
             Throw
         Catch ex As Exception
-            Dim eve As New WindowsApplicationException(("Une erreur est survenue durant la phase du testcomplete de la classe : " + Me.GetType.ToString), ex)
-            eve.ErrorNumber = CInt(enuExceptionNumber.AU4x8113_TestComplete_Error)
-            System.Diagnostics.Trace.TraceError(("Error : " + eve.ToString))
+            Dim newEx As New WindowsApplicationException(("Une erreur est survenue durant la phase du testcomplete de la classe : " + Me.GetType.ToString), ex)
+            newEx.ErrorNumber = CInt(enuExceptionNumber.AU4x8113_TestComplete_Error)
+            System.Diagnostics.Trace.TraceError(("Error : " + newEx.ToString))
             Tools.TraceHelp.FinTrace(MyBase.[GetType].ToString(), "TestComplete")
-            Throw eve
+            Throw newEx
         End Try
 
         Tools.TraceHelp.FinTrace(MyBase.[GetType].ToString(), "TestComplete")
@@ -623,11 +623,11 @@ Friend Class AU4x8113
             Tools.TraceHelp.FinTrace(MyBase.[GetType].ToString(), "CellSourceFormulaOK")
             Throw
         Catch ex As Exception
-            Dim eve As New WindowsApplicationException("Une erreur est survenue durant la phase de vérification de la formule des cellules sources", ex)
-            eve.ErrorNumber = CInt(enuExceptionNumber.AU4x8113_CellSourceFormulaOK_Error)
-            System.Diagnostics.Trace.TraceError(("Error : " + eve.ToString))
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de vérification de la formule des cellules sources", ex)
+            newEx.ErrorNumber = CInt(enuExceptionNumber.AU4x8113_CellSourceFormulaOK_Error)
+            System.Diagnostics.Trace.TraceError(("Error : " + newEx.ToString))
             Tools.TraceHelp.FinTrace(MyBase.[GetType].ToString(), "CellSourceFormulaOK")
-            Throw eve
+            Throw newEx
         Finally
             ' This clears the local worksheet reference on every exit path.
             worksheet = Nothing

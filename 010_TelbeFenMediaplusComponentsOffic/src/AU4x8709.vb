@@ -68,11 +68,11 @@ Friend Class AU4x8709
             TraceHelp.FinTrace(Me.GetType().ToString(), strMethodName)
             Throw
         Catch generalexception As Exception
-            Dim unemyException As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " + Me.GetType().ToString, generalexception)
-            unemyException.ErrorNumber = enuExceptionNumber.AU4x8709_PreInit_Error
-            Trace.TraceError("Error : " + unemyException.ToString())
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " + Me.GetType().ToString, generalexception)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x8709_PreInit_Error
+            Trace.TraceError("Error : " + newEx.ToString())
             TraceHelp.FinTrace(Me.GetType().ToString(), strMethodName)
-            Throw unemyException
+            Throw newEx
         End Try
         TraceHelp.FinTrace(Me.GetType().ToString(), strMethodName)
         ' The base PreInit runs only when every step above succeeded.
@@ -113,11 +113,11 @@ Friend Class AU4x8709
             TraceHelp.FinTrace(Me.GetType().ToString(), strMethodName)
             Throw
         Catch generalexception As Exception
-            Dim unemyException As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString, generalexception)
-            unemyException.ErrorNumber = enuExceptionNumber.AU4x8709_Init_Error
-            Trace.TraceError("Error : " & unemyException.ToString())
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString, generalexception)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x8709_Init_Error
+            Trace.TraceError("Error : " & newEx.ToString())
             TraceHelp.FinTrace(Me.GetType().ToString(), strMethodName)
-            Throw unemyException
+            Throw newEx
         Finally
             'Libère les objets instanciés dans cette méthode
             unFichier = Nothing
@@ -178,11 +178,11 @@ Friend Class AU4x8709
             TraceHelp.FinTrace(Me.GetType().ToString(), strMethodName)
             Throw
         Catch generalexception As Exception
-            Dim unemyException As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString, generalexception)
-            unemyException.ErrorNumber = enuExceptionNumber.AU4x8709_InitComplete_Error
-            Trace.TraceError("Error : " & unemyException.ToString())
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString, generalexception)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x8709_InitComplete_Error
+            Trace.TraceError("Error : " & newEx.ToString())
             TraceHelp.FinTrace(Me.GetType().ToString(), strMethodName)
-            Throw unemyException
+            Throw newEx
         Finally
             'Libère les objets instanciés dans cette méthode
             objWorkbook = Nothing
@@ -275,11 +275,11 @@ Friend Class AU4x8709
             TraceHelp.FinTrace(Me.GetType().ToString(), strMethodName)
             Throw
         Catch generalexception As Exception
-            Dim unemyException As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType().ToString, generalexception)
-            unemyException.ErrorNumber = enuExceptionNumber.AU4x8709_PreTest_Error
-            Trace.TraceError("Error : " & unemyException.ToString())
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType().ToString, generalexception)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x8709_PreTest_Error
+            Trace.TraceError("Error : " & newEx.ToString())
             TraceHelp.FinTrace(Me.GetType().ToString(), strMethodName)
-            Throw unemyException
+            Throw newEx
         Finally
             objWorkbook = Nothing
         End Try
@@ -375,11 +375,11 @@ Friend Class AU4x8709
             TraceHelp.FinTrace(Me.GetType().ToString(), strMethodName)
             Throw
         Catch generalexception As Exception
-            Dim unEnieException As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType().ToString, generalexception)
-            unEnieException.ErrorNumber = enuExceptionNumber.AU4x8709_Test_Error
-            Trace.TraceError("Error : " & unEnieException.ToString())
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType().ToString, generalexception)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x8709_Test_Error
+            Trace.TraceError("Error : " & newEx.ToString())
             TraceHelp.FinTrace(Me.GetType().ToString(), strMethodName)
-            Throw unEnieException
+            Throw newEx
         Finally
             objWorkbook = Nothing
             objWorkSheet = Nothing
@@ -443,11 +443,11 @@ Friend Class AU4x8709
             TraceHelp.FinTrace(Me.GetType().ToString(), strMethodName)
             Throw
         Catch generalexception As Exception
-            Dim unemyException As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType().ToString, generalexception)
-            unemyException.ErrorNumber = enuExceptionNumber.AU4x8709_TestComplete_Error
-            Trace.TraceError("Error : " & unemyException.ToString())
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType().ToString, generalexception)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x8709_TestComplete_Error
+            Trace.TraceError("Error : " & newEx.ToString())
             TraceHelp.FinTrace(Me.GetType().ToString(), strMethodName)
-            Throw unemyException
+            Throw newEx
         End Try
         TraceHelp.FinTrace(Me.GetType().ToString(), strMethodName)
 

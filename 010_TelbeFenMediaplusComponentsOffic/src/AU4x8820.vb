@@ -72,11 +72,11 @@ Friend Class AU4x8820
 
         Catch ex As Exception
             ' The inner exception is kept so the original cause stays in the logged trace.
-            Dim heNewEx As WindowsApplicationException = New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString(), ex)
-            heNewEx.ErrorNumber = enuExceptionNumber.AU4x8820_PreInit_Error
-            Trace.TraceError("Error : " & heNewEx.ToString)
+            Dim newEx As WindowsApplicationException = New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString(), ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x8820_PreInit_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
-            Throw heNewEx
+            Throw newEx
         End Try
 
         '- Si on est arrivé jusqu'ici, c'est que l'Unité Affectée a été complètement pré-initialisée
@@ -111,11 +111,11 @@ Friend Class AU4x8820
             Throw
 
         Catch ex As Exception
-            Dim heNewEx As WindowsApplicationException = New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString(), ex)
-            heNewEx.ErrorNumber = enuExceptionNumber.AU4x8820_Init_Error
-            Trace.TraceError("Error : " & heNewEx.ToString)
+            Dim newEx As WindowsApplicationException = New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString(), ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x8820_Init_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
-            Throw heNewEx
+            Throw newEx
         Finally
         End Try
 
@@ -148,11 +148,11 @@ Friend Class AU4x8820
             Throw
 
         Catch ex As Exception
-            Dim heNewEx As WindowsApplicationException = New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString(), ex)
-            heNewEx.ErrorNumber = enuExceptionNumber.AU4x8820_InitComplete_Error
-            Trace.TraceError("Error : " & heNewEx.ToString)
+            Dim newEx As WindowsApplicationException = New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString(), ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x8820_InitComplete_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
-            Throw heNewEx
+            Throw newEx
         End Try
 
         '- Si on est arrivé jusqu'ici, c'est que l'Unité Affectée a été complètement initialisée
@@ -196,11 +196,11 @@ Friend Class AU4x8820
             Throw
 
         Catch ex As Exception
-            Dim heNewEx As WindowsApplicationException = New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString(), ex)
-            heNewEx.ErrorNumber = enuExceptionNumber.AU4x8820_PreTest_Error
-            Trace.TraceError("Error : " & heNewEx.ToString)
+            Dim newEx As WindowsApplicationException = New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString(), ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x8820_PreTest_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
-            Throw heNewEx
+            Throw newEx
         End Try
 
         '- Si on est arrivé jusqu'ici, c'est que l'Unité Affectée a été complètement pré-testée
@@ -241,11 +241,11 @@ Friend Class AU4x8820
             Throw
 
         Catch ex As Exception
-            Dim heNewEx As WindowsApplicationException = New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString(), ex)
-            heNewEx.ErrorNumber = enuExceptionNumber.AU4x8820_Test_Error
-            Trace.TraceError("Error : " & heNewEx.ToString)
+            Dim newEx As WindowsApplicationException = New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString(), ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x8820_Test_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "Test")
-            Throw heNewEx
+            Throw newEx
         End Try
 
         '- Si on est arrivé jusqu'ici, c'est que l'Unité Affectée a été complètement testée
@@ -316,11 +316,11 @@ Friend Class AU4x8820
             Throw
 
         Catch ex As Exception
-            Dim heNewEx As WindowsApplicationException = New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString(), ex)
-            heNewEx.ErrorNumber = enuExceptionNumber.AU4x8820_TestComplete_Error
-            Trace.TraceError("Error : " & heNewEx.ToString)
+            Dim newEx As WindowsApplicationException = New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString(), ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x8820_TestComplete_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-            Throw heNewEx
+            Throw newEx
         End Try
 
         '- Si on est arrivé jusqu'ici, c'est que l'Unité Affectée a été complètement testcomplete

@@ -120,15 +120,15 @@ Friend Class AU4x888018
             Throw
         Catch ex As Exception
             ' Messages d'exception
-            Dim woneNewEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType().ToString(), ex)
-            woneNewEx.ErrorNumber = enuExceptionNumber.AU4x888018_preinit_error
+            Dim newEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType().ToString(), ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x888018_preinit_error
             ' Any other exception is wrapped with this phase's number and logged before it is
             ' thrown.
-            Diagnostics.Trace.TraceError("Error : " & woneNewEx.ToString)
+            Diagnostics.Trace.TraceError("Error : " & newEx.ToString)
 
             ' Fin de Trace 
             TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
-            Throw woneNewEx
+            Throw newEx
 
         Finally
             ' Libération memoire (ie pas de garbage collector persistant)
@@ -166,15 +166,15 @@ Friend Class AU4x888018
             Throw
         Catch ex As Exception
             ' Messages d'exception
-            Dim woneNewEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString(), ex)
+            Dim newEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString(), ex)
             ' A failure to load the page reports the init number rather than the preinit one.
-            woneNewEx.ErrorNumber = enuExceptionNumber.AU4x888018_init_error
-            Diagnostics.Trace.TraceError("Error : " & woneNewEx.ToString)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x888018_init_error
+            Diagnostics.Trace.TraceError("Error : " & newEx.ToString)
 
             ' Fin de Trace 
             TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
 
-            Throw woneNewEx
+            Throw newEx
 
         Finally
             ' Libération memoire (ie pas de garbage collector persistant)
@@ -205,14 +205,14 @@ Friend Class AU4x888018
             Throw
         Catch ex As Exception
             ' Messages d'exception
-            Dim woneNewEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString(), ex)
-            woneNewEx.ErrorNumber = enuExceptionNumber.AU4x888018_initcomplete_error
-            Diagnostics.Trace.TraceError("Error : " & woneNewEx.ToString)
+            Dim newEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString(), ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x888018_initcomplete_error
+            Diagnostics.Trace.TraceError("Error : " & newEx.ToString)
 
             ' Fin de Trace 
             TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
 
-            Throw woneNewEx
+            Throw newEx
         End Try
 
         ' Fin de Trace 
@@ -234,14 +234,14 @@ Friend Class AU4x888018
             Throw
         Catch ex As Exception
             ' Messages d'exception
-            Dim woneNewEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType().ToString(), ex)
-            woneNewEx.ErrorNumber = enuExceptionNumber.AU4x888018_pretest_error
-            Diagnostics.Trace.TraceError("Error : " & woneNewEx.ToString)
+            Dim newEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType().ToString(), ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x888018_pretest_error
+            Diagnostics.Trace.TraceError("Error : " & newEx.ToString)
 
             ' Fin de Trace 
             TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
 
-            Throw woneNewEx
+            Throw newEx
         End Try
 
         ' Fin de Trace 
@@ -281,14 +281,14 @@ Friend Class AU4x888018
             Throw
         Catch ex As Exception
             ' Messages d'exception
-            Dim woneNewEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType().ToString(), ex)
-            woneNewEx.ErrorNumber = enuExceptionNumber.AU4x888018_test_error
-            Diagnostics.Trace.TraceError("Error : " & woneNewEx.ToString)
+            Dim newEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType().ToString(), ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x888018_test_error
+            Diagnostics.Trace.TraceError("Error : " & newEx.ToString)
 
             ' Fin de Trace 
             TraceHelp.FinTrace(Me.GetType().ToString(), "Test")
 
-            Throw woneNewEx
+            Throw newEx
         End Try
 
         ' Fin de Trace 
@@ -314,13 +314,13 @@ Friend Class AU4x888018
             Throw
         Catch ex As Exception
             ' Messages d'exception
-            Dim woneNewEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType().ToString(), ex)
-            woneNewEx.ErrorNumber = enuExceptionNumber.AU4x888018_testcomplete_error
-            Diagnostics.Trace.TraceError("Error : " & woneNewEx.ToString)
+            Dim newEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType().ToString(), ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x888018_testcomplete_error
+            Diagnostics.Trace.TraceError("Error : " & newEx.ToString)
 
             ' Fin de Trace 
             TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
-            Throw woneNewEx
+            Throw newEx
         End Try
 
         ' Fin de Trace 

@@ -384,7 +384,7 @@ Friend Class AU4x6109
         TraceHelp.DebutTrace(Me.GetType.ToString, "TestComplete")
         Try
             Dim udtReadyState As ReadyState
-            Dim udtAU101RS As AssignedUnit.ReadyState
+            Dim udtCloseReadyState As AssignedUnit.ReadyState
 
             'Tâches communes
             udtReadyState = My.Component.TestComplete.CommonTasks(Resources)
@@ -394,10 +394,10 @@ Friend Class AU4x6109
                     ' On a Quit state, the files in the destination and template folders are
                     ' closed before the Quit state is returned. If that closing fails, its own
                     ' state is returned instead.
-                    udtAU101RS = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If (udtAU101RS.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
+                    udtCloseReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
+                    If (udtCloseReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-                        Return udtAU101RS
+                        Return udtCloseReadyState
                     End If
                 End If
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

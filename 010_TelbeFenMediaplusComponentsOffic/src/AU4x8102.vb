@@ -309,11 +309,11 @@ Friend Class AU4x8102
                 ' Only a KO state triggers closing every file in the working and template folders.
                 ' Other non-OK states are returned without closing anything.
                 If resultAU.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
-                    Dim AU101Result As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
+                    Dim closeReadyState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     ' If closing fails, its state is returned instead of the original KO.
-                    If AU101Result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                    If closeReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         FinTrace(Me.GetType.ToString, "TestComplete")
-                        Return AU101Result
+                        Return closeReadyState
                     End If
                 End If
                 FinTrace(Me.GetType.ToString, "TestComplete")

@@ -151,14 +151,14 @@ Friend Class AU4x8603
       oWb = My.Component.ApplicationManager.Application.ActiveWorkbook
 
       'sottoscrizione commento
-      workbookManager.CommentCells.Add(New KeyValuePair(Of Integer, String)(CType(1, Integer), CType("D91", String)))
+      workbookManager.CommentCells.Add(New KeyValuePair(Of Integer, String)(1, "D91"))
 
       ' The same CommentCells list is passed to IsCommentOK in PreTest, so the two phases check
       ' the same entry.
       My.Component.InitComplete.CreateComment(Me.Resources, oWb, workbookManager.CommentCells)
 
       'sottoscrizione cella attiva
-      workbookManager.ActiveCells.Add(New KeyValuePair(Of Integer, String)(CType(1, Integer), CType("A1", String)))
+      workbookManager.ActiveCells.Add(New KeyValuePair(Of Integer, String)(1, "A1"))
       My.Component.InitComplete.ActiveCell(Me.Resources, oWb, workbookManager.ActiveCells)
 
       'sottoscrizione nome e count dei foglio nelle variabili 

@@ -68,18 +68,18 @@ Namespace Tools
                         Case 3
                             ' The level is compared as text. Only "1", "2" and "3" change a
                             ' counter, and any other level leaves every counter as it was.
-                            TestCase1(CType(CType(sheet.Rows(i), Microsoft.Office.Interop.Excel.Range).OutlineLevel.ToString, String))
+                            TestCase1(CType(sheet.Rows(i), Microsoft.Office.Interop.Excel.Range).OutlineLevel.ToString)
                         Case 4
-                            TestCase2(CType(CType(sheet.Rows(i), Microsoft.Office.Interop.Excel.Range).OutlineLevel.ToString, String))
+                            TestCase2(CType(sheet.Rows(i), Microsoft.Office.Interop.Excel.Range).OutlineLevel.ToString)
                         Case 5, 11, 17
-                            TestCase3(CType(CType(sheet.Rows(i), Microsoft.Office.Interop.Excel.Range).OutlineLevel.ToString, String))
+                            TestCase3(CType(sheet.Rows(i), Microsoft.Office.Interop.Excel.Range).OutlineLevel.ToString)
                         Case 9, 15, 21
-                            TestCase5(CType(CType(sheet.Rows(i), Microsoft.Office.Interop.Excel.Range).OutlineLevel.ToString, String))
+                            TestCase5(CType(sheet.Rows(i), Microsoft.Office.Interop.Excel.Range).OutlineLevel.ToString)
                         Case 22
-                            TestCase6(CType(CType(sheet.Rows(i), Microsoft.Office.Interop.Excel.Range).OutlineLevel.ToString, String))
+                            TestCase6(CType(sheet.Rows(i), Microsoft.Office.Interop.Excel.Range).OutlineLevel.ToString)
                         ' Rows 6 to 8, 10, 12 to 14, 16 and 18 to 20.
                         Case Else
-                            TestCase4(CType(CType(sheet.Rows(i), Microsoft.Office.Interop.Excel.Range).OutlineLevel.ToString, String))
+                            TestCase4(CType(sheet.Rows(i), Microsoft.Office.Interop.Excel.Range).OutlineLevel.ToString)
                     End Select
                 Next
                 ' FinTrace is called on every exit, including the error paths, to undo the Indent

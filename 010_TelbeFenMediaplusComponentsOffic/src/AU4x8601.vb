@@ -483,8 +483,8 @@ Friend Class AU4x8601
 
         TraceHelp.DebutTrace(Me.GetType.ToString, "SetSubtotalRows")
         Try
-            userSort1 = CType(Resources.GetStringValue("Var_Reg1"), String)
-            userSort2 = CType(Resources.GetStringValue("Var_Reg2"), String)
+            userSort1 = Resources.GetStringValue("Var_Reg1")
+            userSort2 = Resources.GetStringValue("Var_Reg2")
             ' With summaries below the data, the grand total is row 24. Otherwise it is row 2, and
             ' the level-2 rows shift to match.
             If sheet.Outline.SummaryRow = Microsoft.Office.Interop.Excel.XlSummaryRow.xlSummaryBelow Then

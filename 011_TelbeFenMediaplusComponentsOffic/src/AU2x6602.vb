@@ -9,8 +9,7 @@ Imports DI = TelbeFen.Mediaplus.Client.Plugin.Interfaces
 
 #End Region
 
-Friend Class _
-AU2x6602 : Inherits AssignedUnitModel
+Friend Class AU2x6602 : Inherits AssignedUnitModel
 
 #Region "Field"
     ' page 2.6.6.02

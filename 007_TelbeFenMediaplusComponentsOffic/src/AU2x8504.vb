@@ -283,9 +283,9 @@ Friend Class AU2x8504
 #Region " Phase 6 - Test "
     Public Overrides Function Test(ByRef result As TelbeFen.Mediaplus.Client.Plugin.Interfaces.AssignedUnit.Result) As ReadyState
         ' déclaration 
-        Dim ROne As String = String.Empty
+        Dim lstrViewName As String = String.Empty
         Dim oDocWin As Ppt.DocumentWindow = Nothing
-        Dim commonAU2 As Tools.Common = New Tools.Common
+        Dim commonTools As Tools.Common = New Tools.Common
         Tracehelp.DebutTrace(Me.GetType.ToString, "Test") 'Instruction obligatoire
 
         ' A fresh Result replaces whatever the caller passed in by reference. The only values the
@@ -297,20 +297,20 @@ Friend Class AU2x8504
             ' Slide show is tested first because its window exists whatever view the document
             ' window is in. A learner in slide show or reading view therefore gets the view
             ' feedback even if the master is open behind it.
-            If commonAU2.getSlideShowWindowPresentation(Me.presentation) IsNot Nothing Then
+            If commonTools.getSlideShowWindowPresentation(Me.presentation) IsNot Nothing Then
                 ' Reading view is told apart from slide show only by the application caption
                 ' prefix. StartsWith(String) compares using the current culture, so the resource
                 ' text must match the caption as shown.
                 If My.Component.ApplicationManager.Application.Caption.StartsWith(MyBase.Resources.GetStringValue("Var_CaptionModeLecture")) Then
-                    ROne = MyBase.Resources.GetStringValue("Var_View4")
+                    lstrViewName = MyBase.Resources.GetStringValue("Var_View4")
                 Else
-                    ROne = MyBase.Resources.GetStringValue("Var_View1")
+                    lstrViewName = MyBase.Resources.GetStringValue("Var_View1")
                 End If
 
                 result.Score = 0
                 ' Replace substitutes every "#1" in the template. If the template has none, the
                 ' view name simply does not appear.
-                result.Message = MyBase.Resources.GetStringValue("Html_Response_B").Replace("#1", ROne)
+                result.Message = MyBase.Resources.GetStringValue("Html_Response_B").Replace("#1", lstrViewName)
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
                 ' A wrong answer is a scoring outcome, not an error. It returns RS_Ready with
                 ' score 0 so the host shows the message rather than treating the phase as failed.
@@ -324,9 +324,9 @@ Friend Class AU2x8504
             ' ActivePane.ViewType is read. An outline view therefore gets the outline message and
             ' never reaches the slide/thumbnails check.
             If My.Component.ApplicationManager.Application.CommandBars.GetPressedMso("ViewOutlineViewPowerPoint") Then
-                ROne = MyBase.Resources.GetStringValue("Var_ViewOutline")
+                lstrViewName = MyBase.Resources.GetStringValue("Var_ViewOutline")
                 result.Score = 0
-                result.Message = MyBase.Resources.GetStringValue("Html_Response_B").Replace("#1", ROne)
+                result.Message = MyBase.Resources.GetStringValue("Html_Response_B").Replace("#1", lstrViewName)
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
                 Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
@@ -351,22 +351,22 @@ Friend Class AU2x8504
 
                 Select Case oDocWin.ActivePane.ViewType
                     Case Ppt.PpViewType.ppViewHandoutMaster
-                        ROne = MyBase.Resources.GetStringValue("Var_View6")
+                        lstrViewName = MyBase.Resources.GetStringValue("Var_View6")
                     Case Ppt.PpViewType.ppViewNotesMaster
-                        ROne = MyBase.Resources.GetStringValue("Var_View7")
+                        lstrViewName = MyBase.Resources.GetStringValue("Var_View7")
                     Case Ppt.PpViewType.ppViewNotesPage
-                        ROne = MyBase.Resources.GetStringValue("Var_View3")
+                        lstrViewName = MyBase.Resources.GetStringValue("Var_View3")
                     Case Ppt.PpViewType.ppViewSlideSorter
-                        ROne = MyBase.Resources.GetStringValue("Var_View2")
+                        lstrViewName = MyBase.Resources.GetStringValue("Var_View2")
                     Case Ppt.PpViewType.ppViewPrintPreview
-                        ROne = MyBase.Resources.GetStringValue("Var_PrintPreview")
+                        lstrViewName = MyBase.Resources.GetStringValue("Var_PrintPreview")
                     Case Else
                         ' Any view not listed here, and not a master view, still scores 0. The
                         ' "#1" placeholder is then replaced by an empty string.
-                        ROne = String.Empty
+                        lstrViewName = String.Empty
                 End Select
                 result.Score = 0
-                result.Message = MyBase.Resources.GetStringValue("Html_Response_B").Replace("#1", ROne)
+                result.Message = MyBase.Resources.GetStringValue("Html_Response_B").Replace("#1", lstrViewName)
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
                 Return New ReadyState(ReadyState.EnuReadyState.Ok)
             Else

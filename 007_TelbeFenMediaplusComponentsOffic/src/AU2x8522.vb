@@ -239,8 +239,8 @@ Friend Class AU2x8522
 
     Public Overrides Function Test(ByRef result As Interfaces.AssignedUnit.Result) As ReadyState
         'Init des objects
-        Dim objSSS As Microsoft.Office.Interop.PowerPoint.NamedSlideShow = Nothing
-        ' This array is replaced by objSSS.SlideIDs further down. The checks below read
+        Dim objCustomSlideShow As Microsoft.Office.Interop.PowerPoint.NamedSlideShow = Nothing
+        ' This array is replaced by objCustomSlideShow.SlideIDs further down. The checks below read
         ' positions 1 to 4, and CorrectSlides reads every position.
         Dim slidesId(4) As Object
         Tracehelp.DebutTrace(Me.GetType.ToString, "Test")
@@ -261,24 +261,24 @@ Friend Class AU2x8522
             For i = 1 To presentation.SlideShowSettings.NamedSlideShows.Count
                 ' The name comparison ignores case. The loop does not exit on a match, so if
                 ' several shows match, the last one wins.
-                If presentation.SlideShowSettings.NamedSlideShows.Item(i).Name.ToLower = CType(Resources, Plugin.Base.V1.ResourceManager).GetStringValue("Var_CustomSlideShow").ToLower Then objSSS = presentation.SlideShowSettings.NamedSlideShows.Item(i)
+                If presentation.SlideShowSettings.NamedSlideShows.Item(i).Name.ToLower = CType(Resources, Plugin.Base.V1.ResourceManager).GetStringValue("Var_CustomSlideShow").ToLower Then objCustomSlideShow = presentation.SlideShowSettings.NamedSlideShows.Item(i)
             Next
             'Traitement dans le cas ou le diaporama personnalisé n'a pas été crée => exit sub
-            If objSSS Is Nothing Then
+            If objCustomSlideShow Is Nothing Then
                 result.Score = 0
                 result.Message = CType(Resources, Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_SRF")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
                 Return New Plugin.Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             'Traitement dans le cas ou le nombre de diapo n'est pas conforme
-            If objSSS.Count <> 4 Then
+            If objCustomSlideShow.Count <> 4 Then
                 result.Score = 0
                 result.Message = CType(Resources, Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_B")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
                 Return New Plugin.Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             'Traitement des diapositives
-            slidesId = objSSS.SlideIDs
+            slidesId = objCustomSlideShow.SlideIDs
             ' Duplicates must be rejected before CorrectSlides. That function counts one hit
             ' per element, so slides 1, 1, 5, 7 would give four hits and pass the set check.
             If ElementEqualsinTab(slidesId) Then
@@ -313,7 +313,7 @@ Friend Class AU2x8522
             Tracehelp.FinTrace(Me.GetType.ToString, "Test")
             Throw eApp
         Finally
-            objSSS = Nothing
+            objCustomSlideShow = Nothing
             slidesId = Nothing
             'restitution de la vue initiale 
             If isInitialViewModified Then

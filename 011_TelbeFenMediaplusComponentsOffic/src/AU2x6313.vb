@@ -112,12 +112,12 @@ Friend Class AU2x6313
 		Dim ffis As Client.Plugin.Base.Component.FolderInfos
 
 		Try
-			Dim ftires As Client.Plugin.Base.AssignedUnit.ReadyState
+			Dim returnState As Client.Plugin.Base.AssignedUnit.ReadyState
 
-			ftires = My.Component.Init.CommonTasks(Me.Resources, Me.Paths)
-			If (ftires.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
+			returnState = My.Component.Init.CommonTasks(Me.Resources, Me.Paths)
+			If (returnState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
 				Tools.Tracehelp.FinTrace(Me.GetType().ToString, "Init")
-				Return ftires
+				Return returnState
 			End If
 
 			ffis = New Client.Plugin.Base.Component.FolderInfos
@@ -165,7 +165,7 @@ Friend Class AU2x6313
 		Dim tag As New Tools.Tag
 		Tools.Tracehelp.DebutTrace(Me.GetType().ToString, "InitComplete")
 		Try
-            Dim tir As Client.Plugin.Base.AssignedUnit.ReadyState
+            Dim returnState As Client.Plugin.Base.AssignedUnit.ReadyState
 
             My.Component.InitComplete.CommonTasks(presentation)
 
@@ -179,11 +179,11 @@ Friend Class AU2x6313
             ' Saves the working copy so the tags just applied are part of the file the learner
             ' starts from.
             My.Component.ApplicationManager.Application.CommandBars.ExecuteMso("FileSave")
-            tir = My.Component.InitComplete.FinalTasks(Me.Resources, Me.Paths)
+            returnState = My.Component.InitComplete.FinalTasks(Me.Resources, Me.Paths)
 
-            If (tir.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
+            If (returnState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString, "InitComplete")
-                Return tir
+                Return returnState
             End If
 
         Catch ex As Common.Exceptions.WindowsApplicationException

@@ -298,9 +298,9 @@ Friend Class AU2x6511
 
     ' Test
     Public Overrides Function Test(ByRef result As Client.Plugin.Interfaces.AssignedUnit.Result) As AssignedUnit.ReadyState
-        Dim IdentifiantVWD As String
+        Dim strResource As String
         Dim tag As Tools.Tag = New Tools.Tag
-        IdentifiantVWD = String.Empty
+        strResource = String.Empty
 
         Tools.Tracehelp.DebutTrace(Me.GetType.ToString, "Test")
 
@@ -342,10 +342,10 @@ Friend Class AU2x6511
                 ' Only presentations with at least one window are looked at, so a presentation
                 ' open without a window does not count as left open.
                 If My.Component.ApplicationManager.Application.Presentations(i).Windows.Count <> 0 Then
-                    IdentifiantVWD = Resources.GetStringValue("File_DestinationName_2")
+                    strResource = Resources.GetStringValue("File_DestinationName_2")
                     ' A name equal to, or beginning with, the second file's destination name
                     ' fails the learner, who had to close that file after reusing its slides.
-                    If My.Component.ApplicationManager.Application.Presentations(i).Name = IdentifiantVWD Or My.Component.ApplicationManager.Application.Presentations(i).Name.StartsWith(IdentifiantVWD) Then
+                    If My.Component.ApplicationManager.Application.Presentations(i).Name = strResource Or My.Component.ApplicationManager.Application.Presentations(i).Name.StartsWith(strResource) Then
                         result.Score = 0
                         result.Message = Resources.GetStringValue("Html_Response_D")
                         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")

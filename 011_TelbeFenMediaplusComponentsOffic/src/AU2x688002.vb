@@ -37,11 +37,11 @@ Friend Class AU2x688002
         Tracehelp.DebutTrace(Me.GetType.ToString(), "PreInit")
         Try
             Dim bResult As Client.Plugin.Base.AssignedUnit.ReadyState
-            Dim strXaut6FilePath As String
+            Dim strHtmlFilePath As String
             ' This path must stay identical to the one Init hands to the container. This step
             ' only confirms that the file exists.
-            strXaut6FilePath = oCommon.CombineUrl(Paths.BaseAnimatedAusUri, New String() {Resources.GetStringValue("Var_AnimComp_Reference"), Resources.GetStringValue("HtmlContainer_FileName")})
-            bResult = My.Component.PreInit.IsHtmlFileExist(strXaut6FilePath, Resources)
+            strHtmlFilePath = oCommon.CombineUrl(Paths.BaseAnimatedAusUri, New String() {Resources.GetStringValue("Var_AnimComp_Reference"), Resources.GetStringValue("HtmlContainer_FileName")})
+            bResult = My.Component.PreInit.IsHtmlFileExist(strHtmlFilePath, Resources)
             ' On a non-Ok state the container is never created and MyBase.PreInit is skipped.
             ' The caller receives the check's own state.
             If bResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.enuReadyState.Ok Then

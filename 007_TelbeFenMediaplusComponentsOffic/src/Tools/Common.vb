@@ -709,7 +709,7 @@ Namespace Tools
         End Function
 
         Public Sub disableBackstageMode(ByVal resources As Client.Plugin.Base.V1.ResourceManager)
-            Dim OfficeCwdWORKAROUND As New DialogBox
+            Dim dialogBox As New DialogBox
             Dim UIObject As New UIManager
             Dim hwndWindow, hwndFullpagehost, hwndNetuihwnd As IntPtr
             Dim oWindow, oButton As Accessibility.IAccessible
@@ -717,12 +717,12 @@ Namespace Tools
             ' The main window is found by its title, the active window caption followed by " -
             ' PowerPoint", and by its frame class. The caption suffix must match what PowerPoint
             ' displays, or the lookup chain finds nothing.
-            hwndWindow = OfficeCwdWORKAROUND.findHwndWindow(My.Component.ApplicationManager.Application.ActiveWindow.Caption & " - PowerPoint", "PPTFrameClass")
-            hwndFullpagehost = OfficeCwdWORKAROUND.findHwndWindowEx(hwndWindow, "", "FullpageUIHost")
+            hwndWindow = dialogBox.findHwndWindow(My.Component.ApplicationManager.Application.ActiveWindow.Caption & " - PowerPoint", "PPTFrameClass")
+            hwndFullpagehost = dialogBox.findHwndWindowEx(hwndWindow, "", "FullpageUIHost")
 
             ' This host is looked for inside the full-page UI host found above. When any lookup in
             ' the chain fails, this handle stays zero and the method does nothing.
-            hwndNetuihwnd = OfficeCwdWORKAROUND.findHwndWindowEx(hwndFullpagehost, "", "NetUIHWND")
+            hwndNetuihwnd = dialogBox.findHwndWindowEx(hwndFullpagehost, "", "NetUIHWND")
 
             If hwndNetuihwnd <> System.IntPtr.Zero Then
                 oWindow = UIObject.getAccessibleObjectFromWindow(hwndNetuihwnd, UIManager.OBJID.CLIENT)

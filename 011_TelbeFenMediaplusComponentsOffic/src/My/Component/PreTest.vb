@@ -1531,11 +1531,11 @@ Namespace My.Component
                 ' the ribbon is not found.
                 isVisibleAnimationPane = ApplicationManager.Application.CommandBars.Item("Custom Animation").Visible
 
-                Dim hwndBeta As IntPtr = IntPtr.Zero
-                Dim hwndGamma As IntPtr = IntPtr.Zero
-                Dim hwndDelta As IntPtr = IntPtr.Zero
-                Dim hwndEpsilon As IntPtr = IntPtr.Zero
-                Dim hwndZeta As IntPtr = IntPtr.Zero
+                Dim hwndHost As IntPtr = IntPtr.Zero
+                Dim hwndRibbon As IntPtr = IntPtr.Zero
+                Dim hwndCommandBar As IntPtr = IntPtr.Zero
+                Dim hwndWorkPane As IntPtr = IntPtr.Zero
+                Dim hwndPanel As IntPtr = IntPtr.Zero
                 Dim hwndPaneViewer As IntPtr = IntPtr.Zero
                 Dim hwndTabControl As IntPtr = IntPtr.Zero
                 Dim hwndTempTabControl As IntPtr = IntPtr.Zero
@@ -1544,17 +1544,17 @@ Namespace My.Component
                 ' level at a time. The search starts from the window caption followed by " -
                 ' PowerPoint", with the class PPTFrameClass. Any level not found leaves
                 ' hwndPaneViewer zero, and all the automation lookups below are skipped.
-                hwndBeta = oDialogBox.findHwndWindow(presentation.Windows.Item(1).Caption & " - PowerPoint", "PPTFrameClass")
-                If hwndBeta <> IntPtr.Zero Then
-                    hwndGamma = oDialogBox.findHwndWindowEx(hwndBeta, "MsoDockTop", "MsoCommandBarDock")
-                    If hwndGamma <> IntPtr.Zero Then
-                        hwndDelta = oDialogBox.findHwndWindowEx(hwndGamma, "Ribbon", "MsoCommandBar")
-                        If hwndDelta <> IntPtr.Zero Then
-                            hwndEpsilon = oDialogBox.findHwndWindowEx(hwndDelta, "Ribbon", "MsoWorkPane")
-                            If hwndEpsilon <> IntPtr.Zero Then
-                                hwndZeta = oDialogBox.findHwndWindowEx(hwndEpsilon, "", "NUIPane")
-                                If hwndZeta <> IntPtr.Zero Then
-                                    hwndPaneViewer = oDialogBox.findHwndWindowEx(hwndZeta, "", "NetUIHWND")
+                hwndHost = oDialogBox.findHwndWindow(presentation.Windows.Item(1).Caption & " - PowerPoint", "PPTFrameClass")
+                If hwndHost <> IntPtr.Zero Then
+                    hwndRibbon = oDialogBox.findHwndWindowEx(hwndHost, "MsoDockTop", "MsoCommandBarDock")
+                    If hwndRibbon <> IntPtr.Zero Then
+                        hwndCommandBar = oDialogBox.findHwndWindowEx(hwndRibbon, "Ribbon", "MsoCommandBar")
+                        If hwndCommandBar <> IntPtr.Zero Then
+                            hwndWorkPane = oDialogBox.findHwndWindowEx(hwndCommandBar, "Ribbon", "MsoWorkPane")
+                            If hwndWorkPane <> IntPtr.Zero Then
+                                hwndPanel = oDialogBox.findHwndWindowEx(hwndWorkPane, "", "NUIPane")
+                                If hwndPanel <> IntPtr.Zero Then
+                                    hwndPaneViewer = oDialogBox.findHwndWindowEx(hwndPanel, "", "NetUIHWND")
                                 End If
                             End If
                         End If

@@ -145,14 +145,14 @@ Public Class Manager
         Select Case MyBase.CurrentAU.Id
 
             Case "2x6603"
-                Dim replace As New DialogBox
+                Dim dialogBox As New DialogBox
 
-                replace.ClosePackageCDROMBdd(MyBase.CurrentAU.Resources)
+                dialogBox.ClosePackageCDROMBdd(MyBase.CurrentAU.Resources)
 
             Case "2x6604"
-                Dim replace As New DialogBox
+                Dim dialogBox As New DialogBox
 
-                replace.CloseWordBdd(MyBase.CurrentAU.Resources)
+                dialogBox.CloseWordBdd(MyBase.CurrentAU.Resources)
 
         End Select
 

@@ -106,11 +106,7 @@ Friend Class AU2x6509
                 Return readyState
             End If
 
-            Dim appProcessName As String = Me.Resources.ApplicationProcessName
-            Dim appMgrRmce As Base.V1.AssignedUnit.ResourceManager = Me.Resources
-            Dim paths As Component.Paths = Me.Paths
-
-            My.Component.PreInit.CommonTasks(appProcessName, appMgrRmce, paths)
+            My.Component.PreInit.CommonTasks(Me.Resources.ApplicationProcessName, Me.Resources, Me.Paths)
 
             ' On sauvegarde les paramètres utilisateurs.
             Me.userParameters = My.Component.PreInit.SaveParamApplication(Me.Resources)

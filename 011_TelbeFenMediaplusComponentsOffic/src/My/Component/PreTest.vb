@@ -1664,8 +1664,7 @@ Namespace My.Component
 
                 Dim filterCondition As New System.Windows.Automation.AndCondition(conditions.ToArray())
                 ' TreeScope.Children searches one level only, so a deeper element is not found.
-                Dim autoElem As System.Windows.Automation.AutomationElement = root.FindFirst(System.Windows.Automation.TreeScope.Children, filterCondition)
-                Return autoElem
+                Return root.FindFirst(System.Windows.Automation.TreeScope.Children, filterCondition)
             Catch ex As Exception
                 Return Nothing
             End Try

@@ -181,15 +181,15 @@ Friend Class AU2x8317
             ' reference Test compares against. It is held only in fields of this instance and is
             ' not read back from the file.
             Dim shapeState As Tag.ShapeState = shapeTag.CheckPresentationShape(My.Component.ApplicationManager.Application.ActivePresentation, 1, CType(Me.Resources, V1.ResourceManager).GetStringValue("Var_TagTitle"), False)
-            initTitleTop = CType(My.Component.ApplicationManager.Application.ActivePresentation.Slides(1), Slide).Shapes(shapeState.ShapeIndex).Top
-            initTitleLeft = CType(My.Component.ApplicationManager.Application.ActivePresentation.Slides(1), Slide).Shapes(shapeState.ShapeIndex).Left
-            initTitleWidth = CType(My.Component.ApplicationManager.Application.ActivePresentation.Slides(1), Slide).Shapes(shapeState.ShapeIndex).Width
-            initTitleHeight = CType(My.Component.ApplicationManager.Application.ActivePresentation.Slides(1), Slide).Shapes(shapeState.ShapeIndex).Height
+            initTitleTop = My.Component.ApplicationManager.Application.ActivePresentation.Slides(1).Shapes(shapeState.ShapeIndex).Top
+            initTitleLeft = My.Component.ApplicationManager.Application.ActivePresentation.Slides(1).Shapes(shapeState.ShapeIndex).Left
+            initTitleWidth = My.Component.ApplicationManager.Application.ActivePresentation.Slides(1).Shapes(shapeState.ShapeIndex).Width
+            initTitleHeight = My.Component.ApplicationManager.Application.ActivePresentation.Slides(1).Shapes(shapeState.ShapeIndex).Height
             shapeState = shapeTag.CheckPresentationShape(My.Component.ApplicationManager.Application.ActivePresentation, 1, CType(Me.Resources, V1.ResourceManager).GetStringValue("Var_TagTriangle"), False)
-            initTriangleTop = CType(My.Component.ApplicationManager.Application.ActivePresentation.Slides(1), Slide).Shapes(shapeState.ShapeIndex).Top
-            initTriangleLeft = CType(My.Component.ApplicationManager.Application.ActivePresentation.Slides(1), Slide).Shapes(shapeState.ShapeIndex).Left
-            initTriangleWidth = CType(My.Component.ApplicationManager.Application.ActivePresentation.Slides(1), Slide).Shapes(shapeState.ShapeIndex).Width
-            initTriangleHeight = CType(My.Component.ApplicationManager.Application.ActivePresentation.Slides(1), Slide).Shapes(shapeState.ShapeIndex).Height
+            initTriangleTop = My.Component.ApplicationManager.Application.ActivePresentation.Slides(1).Shapes(shapeState.ShapeIndex).Top
+            initTriangleLeft = My.Component.ApplicationManager.Application.ActivePresentation.Slides(1).Shapes(shapeState.ShapeIndex).Left
+            initTriangleWidth = My.Component.ApplicationManager.Application.ActivePresentation.Slides(1).Shapes(shapeState.ShapeIndex).Width
+            initTriangleHeight = My.Component.ApplicationManager.Application.ActivePresentation.Slides(1).Shapes(shapeState.ShapeIndex).Height
             'Save presentation
             My.Component.ApplicationManager.Application.CommandBars.ExecuteMso("FileSave")
 

@@ -413,7 +413,7 @@ Friend Class AU2x8415
 
                ' The shape comes from the index found by the tag lookup, not from a fixed
                ' position, so it still resolves if the shapes on slide 3 are reordered.
-               smartArt = CType(presentation, Microsoft.Office.Interop.PowerPoint.Presentation).Slides(3).Shapes(oiShapeState.ShapeIndex).SmartArt
+               smartArt = presentation.Slides(3).Shapes(oiShapeState.ShapeIndex).SmartArt
 
 
                'Check diagram type

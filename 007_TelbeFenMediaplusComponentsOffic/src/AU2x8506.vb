@@ -144,7 +144,7 @@ Class AU2x8506
       My.Component.InitComplete.CommonTasks(presentation)
 
       'choix de afficher le masque des diapositives
-      CType(My.Component.ApplicationManager.Application.CommandBars, Microsoft.Office.Core.CommandBars).ExecuteMso("ViewSlideMasterView")
+      My.Component.ApplicationManager.Application.CommandBars.ExecuteMso("ViewSlideMasterView")
 
       'Tag le design
       shapeCount = ocpowtag.TagDesignSM(My.Component.ApplicationManager.Application.ActivePresentation, 0)
@@ -155,7 +155,7 @@ Class AU2x8506
       ocpowtag.TagDesignLayoutSM(My.Component.ApplicationManager.Application.ActivePresentation, 0, 0)
 
       'enregistrement du présentation
-      CType(My.Component.ApplicationManager.Application.CommandBars, Microsoft.Office.Core.CommandBars).ExecuteMso("FileSave")
+      My.Component.ApplicationManager.Application.CommandBars.ExecuteMso("FileSave")
 
       'Vérifie les résultats des fonctions éxécutées dans la fonction InitComplete
       oReadyState = My.Component.InitComplete.FinalTasks(Resources, Paths)

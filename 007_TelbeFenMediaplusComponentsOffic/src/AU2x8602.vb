@@ -231,10 +231,10 @@ Friend Class AU2x8602
 
             ' The PpSlideLayout value is used as an index into CustomLayouts. ppLayoutTitle is 1,
             ' so this takes the first custom layout of the slide master.
-            cl = CType(CType(CType(My.Component.ApplicationManager.Application.ActiveWindow.Presentation, Microsoft.Office.Interop.PowerPoint.Presentation).SlideMaster, Microsoft.Office.Interop.PowerPoint.Master).CustomLayouts, Microsoft.Office.Interop.PowerPoint.CustomLayouts).Item(Microsoft.Office.Interop.PowerPoint.PpSlideLayout.ppLayoutTitle)
+            cl = My.Component.ApplicationManager.Application.ActiveWindow.Presentation.SlideMaster.CustomLayouts.Item(Microsoft.Office.Interop.PowerPoint.PpSlideLayout.ppLayoutTitle)
             ' This relies on the active window still showing the presentation added in Init. The
             ' slide is inserted at position 1.
-            CType(CType(My.Component.ApplicationManager.Application.ActiveWindow.Presentation, Microsoft.Office.Interop.PowerPoint.Presentation).Slides, Microsoft.Office.Interop.PowerPoint.Slides).AddSlide(1, cl)
+            My.Component.ApplicationManager.Application.ActiveWindow.Presentation.Slides.AddSlide(1, cl)
 
             My.Component.InitComplete.testSave = False
 

@@ -144,16 +144,16 @@ Friend Class AU2x6302
             Client.Plugin.Base.Component.FileSystem.FileCopy(folders, False)
 
             ' Ouvre le template de présentation dans le dossier de travail
-            CType(My.Component.ApplicationManager.Application, Application).Activate()
+            My.Component.ApplicationManager.Application.Activate()
             ' The arguments are ReadOnly=False, Untitled=False and WithWindow=True. The copy
             ' stays editable, keeps its file name so FileSave writes back to it, and opens in
             ' a window.
-            workingPresentation = CType(My.Component.ApplicationManager.Application, Application).Presentations.Open(Paths.WorkingFile(Resources, CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1")), MsoTriState.msoFalse, MsoTriState.msoFalse, MsoTriState.msoTrue)
+            workingPresentation = My.Component.ApplicationManager.Application.Presentations.Open(Paths.WorkingFile(Resources, CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1")), MsoTriState.msoFalse, MsoTriState.msoFalse, MsoTriState.msoTrue)
             ' redimentionner l'application afin d'afficher tous les éléments importants
             If Not workingPresentation Is Nothing Then
                 ' This is reached only when Open returned a presentation, so ActiveWindow
                 ' refers to its window.
-                CType(My.Component.ApplicationManager.Application, Application).ActiveWindow.WindowState = PpWindowState.ppWindowMaximized
+                My.Component.ApplicationManager.Application.ActiveWindow.WindowState = PpWindowState.ppWindowMaximized
             End If
 
             ' Sauvegarde des parametres de l'application cliente
@@ -201,17 +201,17 @@ Friend Class AU2x6302
             My.Component.InitComplete.ActiveSlide(PpViewType.ppViewNormal, 1, True)
 
             ' Tag de tous les éléments de formes 
-            My.Component.InitComplete.TagShapes(CType(My.Component.ApplicationManager.Application, Application).ActivePresentation, 1, False)
+            My.Component.InitComplete.TagShapes(My.Component.ApplicationManager.Application.ActivePresentation, 1, False)
 
             ' Tag les éléments de la solution et les ajoute à la liste pour la remise en état initiale lors du testcomplete
-            tagShape = shapeTag.CheckPresentationShape(CType(My.Component.ApplicationManager.Application, Application).ActivePresentation, 1, CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_TagTriangle"), False)
+            tagShape = shapeTag.CheckPresentationShape(My.Component.ApplicationManager.Application.ActivePresentation, 1, CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_TagTriangle"), False)
 
             ' Sélection des éléments requis pour la solutions
             ' Powerpoint
-            CType(My.Component.ApplicationManager.Application, Application).ActivePresentation.Slides(1).Shapes(tagShape.ShapeIndex).Select(MsoTriState.msoTrue)
+            My.Component.ApplicationManager.Application.ActivePresentation.Slides(1).Shapes(tagShape.ShapeIndex).Select(MsoTriState.msoTrue)
 
             ' save de la presentation
-            CType(My.Component.ApplicationManager.Application, Application).CommandBars.ExecuteMso("FileSave")
+            My.Component.ApplicationManager.Application.CommandBars.ExecuteMso("FileSave")
 
             Dim ReadyState = My.Component.InitComplete.FinalTasks(Resources, Paths)
             If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
@@ -287,7 +287,7 @@ Friend Class AU2x6302
             ' The tagged triangle is looked up again on slide 1 after the file and slide count
             ' are checked, because the user may have moved or reordered shapes since
             ' InitComplete. IsFormDeleted and IsFormGrouped use this refreshed state.
-            tagShape = shapeTag.CheckPresentationShape(CType(My.Component.ApplicationManager.Application, Application).ActivePresentation, 1, CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_TagTriangle"), True)
+            tagShape = shapeTag.CheckPresentationShape(My.Component.ApplicationManager.Application.ActivePresentation, 1, CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_TagTriangle"), True)
 
             ' The expected shape type is passed in this variable, so IsFormDeleted checks for
             ' an isosceles triangle.
@@ -369,8 +369,8 @@ Friend Class AU2x6302
             ' applies.
             shapeIndex = tagShape.ShapeIndex
             ' verifie la largeur et la hauteur
-            If System.Math.Round(CType(workingPresentation.Slides(1), Slide).Shapes(shapeIndex).Width, 3) <> 170.079 _
-                Or System.Math.Round(CType(workingPresentation.Slides(1), Slide).Shapes(shapeIndex).Height, 3) <> 170.079 Then
+            If System.Math.Round(workingPresentation.Slides(1).Shapes(shapeIndex).Width, 3) <> 170.079 _
+                Or System.Math.Round(workingPresentation.Slides(1).Shapes(shapeIndex).Height, 3) <> 170.079 Then
                 ' ajout des résultats des réponses
                 result.Score = 0
                 result.Message = CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_A")
@@ -379,7 +379,7 @@ Friend Class AU2x6302
             End If
 
             ' verifie Left
-            If System.Math.Round(CType(workingPresentation.Slides(1), Slide).Shapes(shapeIndex).Left, 3) <> refPosWidthPoint Then
+            If System.Math.Round(workingPresentation.Slides(1).Shapes(shapeIndex).Left, 3) <> refPosWidthPoint Then
                 result.Score = 0
                 result.Message = CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_B")
                 Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_B")
@@ -387,7 +387,7 @@ Friend Class AU2x6302
             End If
 
             ' verifie Top
-            If System.Math.Round(CType(workingPresentation.Slides(1), Slide).Shapes(shapeIndex).Top, 3) <> refPosHeightPoint Then
+            If System.Math.Round(workingPresentation.Slides(1).Shapes(shapeIndex).Top, 3) <> refPosHeightPoint Then
                 result.Score = 0
                 result.Message = CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_C")
                 Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_C")

@@ -314,13 +314,13 @@ Friend Class AU2x6510
             End If
 
             ' verifie la presence d'éléments
-            For i As Integer = 1 To CType(presentation, Microsoft.Office.Interop.PowerPoint.Presentation).HandoutMaster.Shapes.Count
+            For i As Integer = 1 To presentation.HandoutMaster.Shapes.Count
                 Try
                     ' A shape whose "Identite" lookup throws ArgumentOutOfRangeException is
                     ' skipped. Any other exception leaves the loop and is wrapped as the Test
                     ' error. The match is exact and case-sensitive, and any other tag value is
                     ' ignored.
-                    Dim value As String = CType(presentation, Microsoft.Office.Interop.PowerPoint.Presentation).HandoutMaster.Shapes.Item(i).Tags.Item("Identite")
+                    Dim value As String = presentation.HandoutMaster.Shapes.Item(i).Tags.Item("Identite")
                     If value = "JALRALOR1" Then possede1 = True
                     If value = "JALRALOR2" Then possede2 = True
                     If value = "JALRALOR3" Then possede3 = True

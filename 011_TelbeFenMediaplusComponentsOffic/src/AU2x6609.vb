@@ -198,7 +198,7 @@ Friend Class AU2x6609
 			My.Component.InitComplete.CommonTasks(presentation)
 
 			'Enregistrement du fichier de travail 
-			CType(My.Component.ApplicationManager.Application.CommandBars, CommandBars).ExecuteMso("FileSave")
+			My.Component.ApplicationManager.Application.CommandBars.ExecuteMso("FileSave")
 
 			Dim missionReadiness = My.Component.InitComplete.FinalTasks(resources, Paths)
             If missionReadiness.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Tracehelp.FinTrace(Me.GetType().ToString(), "InitComplete") : Return missionReadiness
@@ -283,7 +283,7 @@ Friend Class AU2x6609
 		Try
 
             'Si l'utilisateur n'a pas ouvert le mot de passe
-            If Not CType(My.Component.ApplicationManager.Application.CommandBars, CommandBars).GetPressedMso("FileDocumentEncrypt") Then
+            If Not My.Component.ApplicationManager.Application.CommandBars.GetPressedMso("FileDocumentEncrypt") Then
 
                 ' Scoring is all or nothing: 0 when the Encrypt Document control is not pressed,
                 ' 100 when it is. A wrong answer still returns Ok, because it is a valid outcome

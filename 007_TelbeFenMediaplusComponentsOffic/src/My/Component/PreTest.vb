@@ -188,7 +188,7 @@ Namespace My.Component
                             ' The open file's FullName goes through formatLocalSkyDrivePath before
                             ' encoding, while the expected path from WorkingFile goes only through
                             ' encodePath. Both sides are lower-cased, so the match ignores case.
-                            If paths.encodePath(paths.formatLocalSkyDrivePath((CType(presentation, Microsoft.Office.Interop.PowerPoint.Presentation).FullName), resources, "")).ToLower = paths.encodePath(paths.WorkingFile(resources, presentationName)).ToLower Then
+                            If paths.encodePath(paths.formatLocalSkyDrivePath((presentation.FullName), resources, "")).ToLower = paths.encodePath(paths.WorkingFile(resources, presentationName)).ToLower Then
                                 Exit For
                             Else
                                 presentation = Nothing
@@ -701,7 +701,7 @@ Namespace My.Component
                     If isTextEmpty = True Then
                         ' With isTextEmpty set, text that is empty or only whitespace fails.
                         ' Without it, any shape that was found passes.
-                        If CType(textFrame.TextRange.Text.ToString.Trim, String) = String.Empty Then
+                        If textFrame.TextRange.Text.ToString.Trim = String.Empty Then
                             Tracehelp.FinTrace("PreTest", "TagShapeOk", "ShowDialogAndStartAgain")
                             Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, mb)
                         End If
@@ -1571,7 +1571,7 @@ Namespace My.Component
                         If xreader.Read() = True Then
                             xreader.Read()
                             xreader.Read()
-                            OReturnInfo.GraphType = CType(xreader.LocalName, String)
+                            OReturnInfo.GraphType = xreader.LocalName
 
                             'Récupère l'information du nombre de séries
                             Do
@@ -1579,16 +1579,16 @@ Namespace My.Component
                                 ' when the loop starts is examined as well. Names are compared
                                 ' with their prefix, so only elements written as c:grouping and
                                 ' c:ser are matched.
-                                If CType(xreader.Name = "c:grouping", Boolean) And CType(xreader.NodeType = System.Xml.XmlNodeType.Element, Boolean) Then
-                                    If CType(xreader.HasAttributes = True, Boolean) Then
+                                If xreader.Name = "c:grouping" And xreader.NodeType = System.Xml.XmlNodeType.Element Then
+                                    If xreader.HasAttributes = True Then
                                         ' GetAttribute(0) takes the first attribute by position,
                                         ' whatever its name. If several c:grouping elements occur
                                         ' under the plot area, the last one read wins.
-                                        OReturnInfo.SsGraphType = CType(xreader.GetAttribute(0), String)
+                                        OReturnInfo.SsGraphType = xreader.GetAttribute(0)
                                     End If
                                 End If
 
-                                If xreader.Name = "c:ser" And CType(xreader.NodeType = System.Xml.XmlNodeType.Element, Boolean) Then
+                                If xreader.Name = "c:ser" And xreader.NodeType = System.Xml.XmlNodeType.Element Then
                                     ' Every c:ser start element anywhere in the plot area subtree
                                     ' is counted, across all chart groups. A chart holding two
                                     ' series of one type and one series of another yields 3.

@@ -481,7 +481,7 @@ Class AU2x8201
 
 
             ' test soulignement right word 
-            If word.TrimText.Font.Underline <> -1 Then
+            If word.TrimText.Font.Underline <> MsoTriState.msoTrue Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_SRF")
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
@@ -489,7 +489,7 @@ Class AU2x8201
             End If
 
             ' test soulignment others words
-            If presentation.Slides(3).Shapes(shapeStateJALRALOR2_3.ShapeIndex).TextFrame.TextRange.Font.Underline = -1 Then
+            If presentation.Slides(3).Shapes(shapeStateJALRALOR2_3.ShapeIndex).TextFrame.TextRange.Font.Underline = MsoTriState.msoTrue Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_C")
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
@@ -713,7 +713,7 @@ Class AU2x8201
                 ' This rejects -2 (msoTriStateMixed), where only part of the word has one of these
                 ' formats. Underline is checked here only for mixed, because the caller has
                 ' already required a full underline.
-                If word.TrimText.Font.bold = -2 Or word.TrimText.Font.Emboss = -2 Or word.TrimText.Font.Italic = -2 Or word2.Font.Shadow.Visible = -2 Or word.TrimText.Font.Underline = -2 Then
+                If word.TrimText.Font.bold = MsoTriState.msoTriStateMixed Or word.TrimText.Font.Emboss = MsoTriState.msoTriStateMixed Or word.TrimText.Font.Italic = MsoTriState.msoTriStateMixed Or word2.Font.Shadow.Visible = MsoTriState.msoTriStateMixed Or word.TrimText.Font.Underline = MsoTriState.msoTriStateMixed Then
                     Tools.Tracehelp.FinTrace(Me.GetType.ToString, "JustWordUnderline", "False")
                     Return False
                 End If

@@ -560,7 +560,7 @@ Friend Class AU2x8206
             ' (Visible = 0, msoFalse) fails on its own.
             If ((presentation.SlideMaster.TextStyles(Microsoft.Office.Interop.PowerPoint.PpTextStyleType.ppBodyStyle).Levels(1).ParagraphFormat.Bullet.Character <> &HF075 And
                 presentation.SlideMaster.TextStyles(Microsoft.Office.Interop.PowerPoint.PpTextStyleType.ppBodyStyle).Levels(1).ParagraphFormat.Bullet.Font.Name <> "Wingdings 3") Or
-                presentation.SlideMaster.TextStyles(Microsoft.Office.Interop.PowerPoint.PpTextStyleType.ppBodyStyle).Levels(2).ParagraphFormat.Bullet.Visible = 0) Then
+                presentation.SlideMaster.TextStyles(Microsoft.Office.Interop.PowerPoint.PpTextStyleType.ppBodyStyle).Levels(2).ParagraphFormat.Bullet.Visible = Microsoft.Office.Core.MsoTriState.msoFalse) Then
 
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString, "CheckLayout", "ShowDialogAndStartAgain")
                 Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, msgBox)
@@ -570,7 +570,7 @@ Friend Class AU2x8206
             ' shape.
             If ((customLayout.Shapes(2).TextFrame.TextRange.Paragraphs(1).ParagraphFormat.Bullet.Character <> &HF075 And
                 customLayout.Shapes(2).TextFrame.TextRange.Paragraphs(1).ParagraphFormat.Bullet.Font.Name <> "Wingdings 3") Or
-                customLayout.Shapes(2).TextFrame.TextRange.Paragraphs(2).ParagraphFormat.Bullet.Visible = 0) Then
+                customLayout.Shapes(2).TextFrame.TextRange.Paragraphs(2).ParagraphFormat.Bullet.Visible = Microsoft.Office.Core.MsoTriState.msoFalse) Then
 
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString, "CheckLayout", "ShowDialogAndStartAgain")
                 Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, msgBox)

@@ -392,9 +392,9 @@ Friend Class AU2x8211
             'Vérifie si le mot du 3ème paragraphe sur la diapositive 3 a la police Comic Sans MS, taille 20pt, non gras, non italique, sans ombre, non souligné et un crénage de 11.
             If textFrame3.TextRange.Paragraphs(3, -1).Words(wordPos1, -1).Font.Name <> "Comic Sans MS" _
               Or textFrame3.TextRange.Paragraphs(3, -1).Words(wordPos1, -1).Font.Size <> 20 _
-              Or textFrame3.TextRange.Paragraphs(3, -1).Words(wordPos1, -1).Font.Bold <> 0 _
-              Or textFrame3.TextRange.Paragraphs(3, -1).Words(wordPos1, -1).Font.Italic <> 0 _
-              Or textFrame3.TextRange.Paragraphs(3, -1).Words(wordPos1, -1).Font.Shadow.Visible <> 0 _
+              Or textFrame3.TextRange.Paragraphs(3, -1).Words(wordPos1, -1).Font.Bold <> Microsoft.Office.Core.MsoTriState.msoFalse _
+              Or textFrame3.TextRange.Paragraphs(3, -1).Words(wordPos1, -1).Font.Italic <> Microsoft.Office.Core.MsoTriState.msoFalse _
+              Or textFrame3.TextRange.Paragraphs(3, -1).Words(wordPos1, -1).Font.Shadow.Visible <> Microsoft.Office.Core.MsoTriState.msoFalse _
               Or textFrame3.TextRange.Paragraphs(3, -1).Words(wordPos1, -1).Font.UnderlineStyle <> 0 _
               Or textFrame3.TextRange.Paragraphs(3, -1).Words(wordPos1, -1).Font.Kerning <> 11 Then
 

@@ -342,7 +342,7 @@ Friend Class AU2x8319
                 ' Type 7 is msoEmbeddedOLEObject and 10 is msoLinkedOLEObject. This check runs
                 ' before the picture count, so a slide holding an OLE object and a picture gets
                 ' message C, never B or D.
-                If presentation.Slides(4).Shapes(i).Type = 7 Or presentation.Slides(4).Shapes(i).Type = 10 Then
+                If presentation.Slides(4).Shapes(i).Type = MsoShapeType.msoEmbeddedOLEObject Or presentation.Slides(4).Shapes(i).Type = MsoShapeType.msoLinkedOLEObject Then
                     result.Score = 0
                     result.Message = Me.Resources.GetStringValue("Html_Response_C")
                     TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_C")
@@ -505,7 +505,7 @@ Friend Class AU2x8319
                 ' Type 13 is msoPicture and 11 is msoLinkedPicture, so embedded and linked
                 ' pictures both count. The ByRef shape ends up as the last match and stays Nothing
                 ' when nothing matches. Test only uses it after the count is exactly 1.
-                If oShape.Type = 13 Or oShape.Type = 11 Then
+                If oShape.Type = MsoShapeType.msoPicture Or oShape.Type = MsoShapeType.msoLinkedPicture Then
                     shape = presentation.Slides(4).Shapes(i)
                     icpt = icpt + 1
                 End If

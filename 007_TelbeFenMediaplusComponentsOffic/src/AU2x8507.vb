@@ -349,7 +349,7 @@ Friend Class AU2x8507
         result = New Interfaces.AssignedUnit.Result
         Try
             'présence du fond de slide
-            If presentation.Designs(2).SlideMaster.Background.Fill.Type = 4 Then
+            If presentation.Designs(2).SlideMaster.Background.Fill.Type = Microsoft.Office.Core.MsoFillType.msoFillTextured Then
                 result.Score = 0
                 result.Message = CType(Resources, V1.ResourceManager).GetStringValue("Html_Response_C")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
@@ -358,7 +358,7 @@ Friend Class AU2x8507
 
 
             'vérifie la provenance du Fond de Slide il doit etre une photo ou une texture
-            If Not presentation.Designs(2).SlideMaster.Background.Fill.Type = 6 And Not presentation.Designs(2).SlideMaster.Background.Fill.Type = 4 Then
+            If Not presentation.Designs(2).SlideMaster.Background.Fill.Type = Microsoft.Office.Core.MsoFillType.msoFillPicture And Not presentation.Designs(2).SlideMaster.Background.Fill.Type = Microsoft.Office.Core.MsoFillType.msoFillTextured Then
                 result.Score = 0
                 result.Message = CType(Resources, V1.ResourceManager).GetStringValue("Html_Response_SRF")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
@@ -374,7 +374,7 @@ Friend Class AU2x8507
             End If
 
             'vérifie la provenance du Fond de Slide il doit etre un fond uni
-            If Not presentation.Designs(1).SlideMaster.Background.Fill.Type = 1 Then
+            If Not presentation.Designs(1).SlideMaster.Background.Fill.Type = Microsoft.Office.Core.MsoFillType.msoFillSolid Then
                 result.Score = 0
                 result.Message = CType(Resources, V1.ResourceManager).GetStringValue("Html_Response_D")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")

@@ -361,7 +361,7 @@ Class AU2x8520
             End If
             ' -2 is the mixed value Office returns for a range property when slides differ. Here
             ' it means the slides do not all share one entry effect.
-            If Me.presentation.Slides.Range().SlideShowTransition.EntryEffect = -2 Then
+            If Me.presentation.Slides.Range().SlideShowTransition.EntryEffect = Microsoft.Office.Interop.PowerPoint.PpEntryEffect.ppEffectMixed Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_C")
 
@@ -371,7 +371,7 @@ Class AU2x8520
 
             ' Only reached when every slide has the same effect. Any single effect other than 3846
             ' is scored as wrong.
-            If Not Me.presentation.Slides.Range().SlideShowTransition.EntryEffect = 3846 Then
+            If Not Me.presentation.Slides.Range().SlideShowTransition.EntryEffect = Microsoft.Office.Interop.PowerPoint.PpEntryEffect.ppEffectDiamondOut Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_D")
 
@@ -380,7 +380,7 @@ Class AU2x8520
             End If
 
             'Valider le type du son 
-            If Me.presentation.Slides.Range().SlideShowTransition.SoundEffect.Type = -2 Then
+            If Me.presentation.Slides.Range().SlideShowTransition.SoundEffect.Type = Microsoft.Office.Interop.PowerPoint.PpSoundEffectType.ppSoundEffectsMixed Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_F")
 

@@ -331,7 +331,7 @@ Friend Class AU2x8523
                 For i = 1 To 4 Step 1
                     ' -1 is msoTrue, so a hidden slide inside the range scores 0 even when the
                     ' bounds are correct.
-                    If Me.presentation.Slides(i).SlideShowTransition.Hidden = -1 Then
+                    If Me.presentation.Slides(i).SlideShowTransition.Hidden = Microsoft.Office.Core.MsoTriState.msoTrue Then
                         result.Score = 0
                         result.Message = CType(Me.Resources, Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_D")
                         Tools.Tracehelp.FinTrace(MyBase.GetType.ToString, "Test", "Html_Response_D")

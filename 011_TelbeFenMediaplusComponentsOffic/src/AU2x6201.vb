@@ -456,7 +456,7 @@ Friend Class AU2x6201
 
             ' The trimmed word's underline must be msoTrue (-1). msoFalse, or a mixed value
             ' the loop above did not catch, gives Html_Response_A.
-            If textRange.TrimText().Font.Underline <> -1 Then
+            If textRange.TrimText().Font.Underline <> Microsoft.Office.Core.MsoTriState.msoTrue Then
                 result.Score = 0
                 result.Message = MyBase.Resources.GetStringValue("Html_Response_A")
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_A")
@@ -464,7 +464,7 @@ Friend Class AU2x6201
             End If
 
             'la formule dans une forme de texte de la diapositive 3a
-            If presentation.Slides(3).Shapes(shapeStateJALRALOR2_3.ShapeIndex).TextFrame.TextRange.Font.Underline = -1 Then
+            If presentation.Slides(3).Shapes(shapeStateJALRALOR2_3.ShapeIndex).TextFrame.TextRange.Font.Underline = Microsoft.Office.Core.MsoTriState.msoTrue Then
                 ' Reached when the underline reads as true across the whole text of the tagged
                 ' shape, so underlining the full shape instead of the word scores 0. This runs
                 ' after the word checks, so it only applies once the word itself is fully
@@ -657,8 +657,8 @@ Friend Class AU2x6201
             ' VB Or does not short-circuit, so every font property is read even when an
             ' earlier one is already true. MsoTriState -1 is msoTrue, so any bold, emboss,
             ' italic or visible shadow on the word returns False.
-            If word.TrimText().Font.Bold = -1 Or word.TrimText().Font.Emboss = -1 Or word.TrimText().Font.Italic = -1 Or _
-               word2.Font.Shadow.Visible = -1 Then
+            If word.TrimText().Font.Bold = Microsoft.Office.Core.MsoTriState.msoTrue Or word.TrimText().Font.Emboss = Microsoft.Office.Core.MsoTriState.msoTrue Or word.TrimText().Font.Italic = Microsoft.Office.Core.MsoTriState.msoTrue Or _
+               word2.Font.Shadow.Visible = Microsoft.Office.Core.MsoTriState.msoTrue Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "JustWordUnderline", "False")
                 Return False
             End If
@@ -666,8 +666,8 @@ Friend Class AU2x6201
             ' -2 is msoTriStateMixed. A property that differs between characters of the word
             ' also returns False. In this function, this is the only test that rejects a mixed
             ' underline.
-            If word.TrimText().Font.Bold = -2 Or word.TrimText().Font.Emboss = -2 Or word.TrimText().Font.Italic = -2 Or _
-               word2.Font.Shadow.Visible = -2 Or word.TrimText().Font.Underline = -2 Then
+            If word.TrimText().Font.Bold = Microsoft.Office.Core.MsoTriState.msoTriStateMixed Or word.TrimText().Font.Emboss = Microsoft.Office.Core.MsoTriState.msoTriStateMixed Or word.TrimText().Font.Italic = Microsoft.Office.Core.MsoTriState.msoTriStateMixed Or _
+               word2.Font.Shadow.Visible = Microsoft.Office.Core.MsoTriState.msoTriStateMixed Or word.TrimText().Font.Underline = Microsoft.Office.Core.MsoTriState.msoTriStateMixed Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "JustWordUnderline", "False")
                 Return False
             End If
@@ -720,7 +720,7 @@ Friend Class AU2x6201
             ' Paragraph 1 is checked in both the layout's second shape and the master body
             ' style. An underline of true, or a colour other than 4210752 in either, counts as
             ' a changed master.
-            If customLayout.Shapes(2).TextFrame.TextRange.Paragraphs(1).Font.Underline = -1 Or presentation.SlideMaster.TextStyles(PpTextStyleType.ppBodyStyle).TextFrame.TextRange.Paragraphs(1).Font.Underline = -1 Or _
+            If customLayout.Shapes(2).TextFrame.TextRange.Paragraphs(1).Font.Underline = Microsoft.Office.Core.MsoTriState.msoTrue Or presentation.SlideMaster.TextStyles(PpTextStyleType.ppBodyStyle).TextFrame.TextRange.Paragraphs(1).Font.Underline = Microsoft.Office.Core.MsoTriState.msoTrue Or _
                customLayout.Shapes(2).TextFrame.TextRange.Paragraphs(1).Font.Color.RGB <> 4210752 Or presentation.SlideMaster.TextStyles(PpTextStyleType.ppBodyStyle).TextFrame.TextRange.Paragraphs(1).Font.Color.RGB <> 4210752 Then
                 'le layout de la diapo maître (Office)a été modifié, donc on affiche la boite d’erreur
                 Tracehelp.FinTrace(Me.GetType().ToString(), "CheckLayout", "ShowDialogAndStartAgain")

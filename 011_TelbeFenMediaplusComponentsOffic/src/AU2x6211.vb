@@ -428,9 +428,9 @@ Inherits AssignedUnitModel
             'Vérifie que le mot de la slide3 a la mise en forme attendue, crénage compris
             If slideText1.TextRange.Paragraphs(3, -1).Words(Me.wordPos1, -1).Font.Name <> "Comic Sans MS" Or _
                slideText1.TextRange.Paragraphs(3, -1).Words(Me.wordPos1, -1).Font.Size <> 20 Or _
-               slideText1.TextRange.Paragraphs(3, -1).Words(Me.wordPos1, -1).Font.Bold <> 0 Or _
-               slideText1.TextRange.Paragraphs(3, -1).Words(Me.wordPos1, -1).Font.Italic <> 0 Or _
-               slideText1.TextRange.Paragraphs(3, -1).Words(Me.wordPos1, -1).Font.Shadow.Visible <> 0 Or _
+               slideText1.TextRange.Paragraphs(3, -1).Words(Me.wordPos1, -1).Font.Bold <> Microsoft.Office.Core.MsoTriState.msoFalse Or _
+               slideText1.TextRange.Paragraphs(3, -1).Words(Me.wordPos1, -1).Font.Italic <> Microsoft.Office.Core.MsoTriState.msoFalse Or _
+               slideText1.TextRange.Paragraphs(3, -1).Words(Me.wordPos1, -1).Font.Shadow.Visible <> Microsoft.Office.Core.MsoTriState.msoFalse Or _
                slideText1.TextRange.Paragraphs(3, -1).Words(Me.wordPos1, -1).Font.UnderlineStyle <> 0 Or _
                slideText1.TextRange.Paragraphs(3, -1).Words(Me.wordPos1, -1).Font.Kerning <> 11 Then
 

@@ -585,10 +585,10 @@ Friend Class AU2x6517
         Try
             'Control Object JALRALOR1
             Dim eEffectEntry As Microsoft.Office.Interop.PowerPoint.AnimationSettings = presentation.Slides.Item(1).Shapes.Item(iNumTitle).AnimationSettings
-            If Not (eEffectEntry.EntryEffect = 3588 And eEffectEntry.TextLevelEffect = 16 And _
-                eEffectEntry.AnimateTextInReverse = False And eEffectEntry.TextUnitEffect = 0 And _
-                eEffectEntry.SoundEffect.Type = 0 And _
-                eEffectEntry.AfterEffect = 0) Then
+            If Not (eEffectEntry.EntryEffect = Microsoft.Office.Interop.PowerPoint.PpEntryEffect.ppEffectSplitVerticalIn And eEffectEntry.TextLevelEffect = Microsoft.Office.Interop.PowerPoint.PpTextLevelEffect.ppAnimateByAllLevels And _
+                eEffectEntry.AnimateTextInReverse = False And eEffectEntry.TextUnitEffect = Microsoft.Office.Interop.PowerPoint.PpTextUnitEffect.ppAnimateByParagraph And _
+                eEffectEntry.SoundEffect.Type = Microsoft.Office.Interop.PowerPoint.PpSoundEffectType.ppSoundNone And _
+                eEffectEntry.AfterEffect = Microsoft.Office.Interop.PowerPoint.PpAfterEffect.ppAfterEffectNothing) Then
 
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "CheckAnimObject", "False")
                 Return False

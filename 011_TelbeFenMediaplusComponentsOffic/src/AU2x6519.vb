@@ -623,7 +623,7 @@ Friend Class AU2x6519
                 If (ident = "JALRALOR1") Then
                     ' Automatic timing is accepted only when the trigger type equals 2. Any
                     ' other trigger clears the flag for that effect.
-                    If (presentation.Slides(1).TimeLine.MainSequence(i).Timing.TriggerType <> 2) Then
+                    If (presentation.Slides(1).TimeLine.MainSequence(i).Timing.TriggerType <> Microsoft.Office.Interop.PowerPoint.MsoAnimTriggerType.msoAnimTriggerWithPrevious) Then
                         hasAutoTitle = False
                     End If
 
@@ -633,12 +633,12 @@ Friend Class AU2x6519
                     ' effect type on that shape leaves the flags unchanged.
                     Select Case presentation.Slides(1).TimeLine.MainSequence(i).EffectType
                         Case Microsoft.Office.Interop.PowerPoint.MsoAnimEffect.msoAnimEffectFly
-                            If (presentation.Slides(1).TimeLine.MainSequence(i).Timing.TriggerType <> 2) Then
+                            If (presentation.Slides(1).TimeLine.MainSequence(i).Timing.TriggerType <> Microsoft.Office.Interop.PowerPoint.MsoAnimTriggerType.msoAnimTriggerWithPrevious) Then
                                 hasAutoBrusque = False
                             End If
 
                         Case Microsoft.Office.Interop.PowerPoint.MsoAnimEffect.msoAnimEffectWave
-                            If (presentation.Slides(1).TimeLine.MainSequence(i).Timing.TriggerType <> 2) Then
+                            If (presentation.Slides(1).TimeLine.MainSequence(i).Timing.TriggerType <> Microsoft.Office.Interop.PowerPoint.MsoAnimTriggerType.msoAnimTriggerWithPrevious) Then
                                 hasAutoWave = False
                             End If
                     End Select

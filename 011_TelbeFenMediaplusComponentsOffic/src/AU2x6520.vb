@@ -467,7 +467,7 @@ Friend Class AU2x6520
                 'Renvoi du statut
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
-            ElseIf presentation.Slides.Range().SlideShowTransition.EntryEffect <> 3846 Then
+            ElseIf presentation.Slides.Range().SlideShowTransition.EntryEffect <> Microsoft.Office.Interop.PowerPoint.PpEntryEffect.ppEffectDiamondOut Then
 
                 result.Score = 0
                 result.Message = CType(Resources, V1.ResourceManager).GetStringValue("Html_Response_D")

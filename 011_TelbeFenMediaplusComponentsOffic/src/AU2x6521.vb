@@ -507,7 +507,7 @@ Friend Class AU2x6521
 
 				' Every slide must carry this same entry effect. The first slide that differs
 				' makes the whole check False.
-				If presentation.Slides(index).SlideShowTransition.EntryEffect <> 3846 Then
+				If presentation.Slides(index).SlideShowTransition.EntryEffect <> Microsoft.Office.Interop.PowerPoint.PpEntryEffect.ppEffectDiamondOut Then
 					AssignedUnits.Tools.Tracehelp.FinTrace(Me.GetType().ToString(), _
 				"CheckTransition", "False")
 					Return False

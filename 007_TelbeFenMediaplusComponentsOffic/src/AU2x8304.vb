@@ -63,13 +63,13 @@ Class AU2x8304
             Dim eTat As AssignedUnit.ReadyState = My.Component.PreInit.isApplicationInstalled(Me.Resources)
             ' Any state other than 1 is handed back unchanged so the caller can show why the unit
             ' cannot start. Every exit path calls FinTrace to pair with DebutTrace.
-            If Not eTat.ReadyState = 1 Then
+            If Not eTat.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return eTat
             End If
 
             eTat = My.Component.PreInit.IsDialogBoxClosed(Me.Resources)
-            If Not eTat.ReadyState = 1 Then
+            If Not eTat.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return eTat
             End If
@@ -84,7 +84,7 @@ Class AU2x8304
             'Affichage de l'application
             'Initialisation des variables du point
             eTat = My.Component.PreInit.FinalTasks(Me.Resources)
-            If Not eTat.ReadyState = 1 Then
+            If Not eTat.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return eTat
             End If
@@ -121,7 +121,7 @@ Class AU2x8304
 
 
             Dim eTat As AssignedUnit.ReadyState = My.Component.Init.CommonTasks(Me.Resources, Me.Paths)
-            If Not eTat.ReadyState = 1 Then
+            If Not eTat.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "Init")
                 Return eTat
             End If
@@ -205,7 +205,7 @@ Class AU2x8304
             ' The save above comes after all tagging, so the working file is stored with the tags
             ' that PreTest and Test check.
             Dim eTat As AssignedUnit.ReadyState = My.Component.InitComplete.FinalTasks(Me.Resources, Me.Paths)
-            If Not eTat.ReadyState = 1 Then
+            If Not eTat.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "InitComplete")
                 Return eTat
             End If
@@ -240,7 +240,7 @@ Class AU2x8304
         Try
 
             Dim eTat As AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks(Me.Resources)
-            If Not eTat.ReadyState = 1 Then
+            If Not eTat.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return eTat
             End If
@@ -254,20 +254,20 @@ Class AU2x8304
             ' The same resource key used in Init to name the copied file identifies the working
             ' presentation here.
             eTat = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, Me.presentation, Me.Resources.GetStringValue("File_DestinationName_1"))
-            If Not eTat.ReadyState = 1 Then
+            If Not eTat.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return eTat
             End If
 
             eTat = My.Component.PreTest.IsPresentationActive(Me.Resources, Me.presentation)
-            If Not eTat.ReadyState = 1 Then
+            If Not eTat.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return eTat
             End If
 
             'Verification de la presence des tags
             eTat = My.Component.PreTest.TagOk(Me.Resources, Me.presentation)
-            If Not eTat.ReadyState = 1 Then
+            If Not eTat.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return eTat
             End If
@@ -275,20 +275,20 @@ Class AU2x8304
 
             'Verification de la présence de 4 slides dans le document de travail
             eTat = My.Component.PreTest.SlidesOk(Me.Resources, Me.presentation, 4)
-            If Not eTat.ReadyState = 1 Then
+            If Not eTat.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return eTat
             End If
 
             'essaye de crée une forme autoshape dans la zone de masque du slide master
             eTat = My.Component.PreTest.NewShapeInMask(Me.Resources, 1, Me.presentation, 1, 0, 0)
-            If Not eTat.ReadyState = 1 Then
+            If Not eTat.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return eTat
             End If
 
             eTat = My.Component.PreTest.FinalTasks(Me.Resources)
-            If Not eTat.ReadyState = 1 Then
+            If Not eTat.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return eTat
             End If
@@ -409,7 +409,7 @@ Class AU2x8304
                 'Si l'utilisateur refuse de fermer Powerpoint
                 If eTat.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim closeState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-                    If Not closeState.ReadyState = 1 Then
+                    If Not closeState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         My.Component.TestComplete.RestoreParamApplication(savedUserParameters)
                         Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
                         Return closeState
@@ -431,7 +431,7 @@ Class AU2x8304
 
             'procédure pour fermer tous les autres fichiers présent dans le dossier directWork
             eTat = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If Not eTat.ReadyState = 1 Then
+            If Not eTat.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return eTat
             End If
@@ -442,7 +442,7 @@ Class AU2x8304
 
             ' On ferme tous les fichiers restant du dossier TempDirectWork et template
             eTat = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-            If Not eTat.ReadyState = 1 Then
+            If Not eTat.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return eTat
             End If
@@ -451,7 +451,7 @@ Class AU2x8304
 
             'Finalisation du point
             eTat = My.Component.TestComplete.FinalTasks(Me.Resources, Me.Paths)
-            If Not eTat.ReadyState = 1 Then
+            If Not eTat.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return eTat
             End If

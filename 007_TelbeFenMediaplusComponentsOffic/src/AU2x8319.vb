@@ -70,14 +70,14 @@ Friend Class AU2x8319
             Dim oReadyState As ReadyState = My.Component.PreInit.isApplicationInstalled(Me.Resources)
             ' A ReadyState of 1 means carry on. Any other value is returned at once, so the
             ' remaining steps and the base call are skipped. The same rule holds in every phase.
-            If oReadyState.ReadyState <> 1 Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return oReadyState
             End If
 
             '-- Vérification si la fermeture de l'application est possible 
             oReadyState = My.Component.PreInit.IsDialogBoxClosed(Me.Resources)
-            If oReadyState.ReadyState <> 1 Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return oReadyState
             End If
@@ -88,7 +88,7 @@ Friend Class AU2x8319
             userParameters = My.Component.PreInit.SaveParamApplication(Me.Resources)
 
             oReadyState = My.Component.PreInit.FinalTasks(Me.Resources)
-            If oReadyState.ReadyState <> 1 Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return oReadyState
             End If
@@ -125,7 +125,7 @@ Friend Class AU2x8319
         Try
             '-- Effectue les taches communes à toutes la classe
             Dim oReadyState As ReadyState = My.Component.Init.CommonTasks(Me.Resources, Me.Paths)
-            If oReadyState.ReadyState <> 1 Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "Init")
                 Return oReadyState
             End If
@@ -208,7 +208,7 @@ Friend Class AU2x8319
 
             '-- Exécution des différentes tâches propres à cette classe.
             Dim oReadyState As ReadyState = My.Component.InitComplete.FinalTasks(Me.Resources, Me.Paths)
-            If oReadyState.ReadyState <> 1 Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "InitComplete")
                 Return oReadyState
             End If
@@ -244,7 +244,7 @@ Friend Class AU2x8319
         Try
             '-- Effectue les taches communes au pretest de toutes les classes
             Dim oReadyState As ReadyState = My.Component.PreTest.CommonTasks(Me.Resources)
-            If oReadyState.ReadyState <> 1 Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return oReadyState
             End If
@@ -255,35 +255,35 @@ Friend Class AU2x8319
             '-- Vérifier si le fichier d'examen est présent et affecter la présentation
             oReadyState = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, presentation, Resources.GetStringValue("File_DestinationName_1"))
 
-            If oReadyState.ReadyState <> 1 Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return oReadyState
             End If
 
             '-- Vérifier si le fichier d'examen est actif
             oReadyState = My.Component.PreTest.IsPresentationActive(Me.Resources, presentation)
-            If oReadyState.ReadyState <> 1 Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return oReadyState
             End If
 
             ''' Vérifie si l'étudiant n'a pas modifié les commentaires SCORM
             oReadyState = My.Component.PreTest.TagOk(Me.Resources, Me.presentation)
-            If oReadyState.ReadyState <> 1 Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return oReadyState
             End If
 
             ' Test reads Slides(4) directly, so this check has to pass before Test runs.
             oReadyState = My.Component.PreTest.SlidesOk(Me.Resources, Me.presentation, 4)
-            If oReadyState.ReadyState <> 1 Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return oReadyState
             End If
 
 
             oReadyState = My.Component.PreTest.NewShapeInMask(Me.Resources, 1, Me.presentation, 4, 0, 0)
-            If oReadyState.ReadyState <> 1 Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return oReadyState
             End If
@@ -291,7 +291,7 @@ Friend Class AU2x8319
 
             '-- Effectue les taches finales au pré - test
             oReadyState = My.Component.PreTest.FinalTasks(Me.Resources)
-            If oReadyState.ReadyState <> 1 Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return oReadyState
             End If
@@ -414,13 +414,13 @@ Friend Class AU2x8319
         Try
             '-- Effectue les taches communes au testcomplete de toutes les classes
             Dim oReadyState As ReadyState = My.Component.TestComplete.CommonTasks(Me.Resources)
-            If oReadyState.ReadyState <> 1 Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' Only a state of 0 closes the files in the working and template folders first.
                 ' Any other non-1 state skips that but still restores the application settings.
-                If oReadyState.ReadyState = 0 Then
+                If oReadyState.ReadyState = ReadyState.EnuReadyState.None Then
                     '-- Ferme tous les fichiers visibles et cachés des dossiers Jalralor
                     Dim oCloseReadyState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-                    If oCloseReadyState.ReadyState <> 1 Then
+                    If oCloseReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         My.Component.TestComplete.RestoreParamApplication(userParameters)
                         TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                         Return oCloseReadyState
@@ -442,7 +442,7 @@ Friend Class AU2x8319
             '-- Fermeture de tout les fichiers ouverts SANS enregistrement
             oReadyState = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
             ' When this step fails, the application settings below are not restored on this path.
-            If oReadyState.ReadyState <> 1 Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return oReadyState
             End If
@@ -453,7 +453,7 @@ Friend Class AU2x8319
 
             '-- Fermeture des fichiers ouvert après l'exécution du plugin 
             oReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-            If oReadyState.ReadyState <> 1 Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return oReadyState
             End If
@@ -463,7 +463,7 @@ Friend Class AU2x8319
 
             '-- Exécution des différentes tâches propres à cette classe.
             oReadyState = My.Component.TestComplete.FinalTasks(Me.Resources, Me.Paths)
-            If oReadyState.ReadyState <> 1 Then
+            If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return oReadyState
             End If

@@ -417,7 +417,7 @@ Friend Class AU2x8503
                 ' Only when the returned state's value is 0 are the working folders emptied first.
                 ' If that fails, the application parameters are restored and its state is
                 ' returned.
-                If enuReadyState.ReadyState = 0 Then
+                If enuReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     enuCloseReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
                     If enuCloseReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         My.Component.TestComplete.RestoreParamApplication(userParameters)

@@ -76,12 +76,12 @@ Friend Class AU2x8604
             ' PowerPoint must be installed and the dialog box closed before any setting is
             ' saved or changed.
             returnObj = My.Component.PreInit.isApplicationInstalled(Resources)
-            If Not returnObj.ReadyState = 1 Then
+            If Not returnObj.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return returnObj
             End If
             returnObj = My.Component.PreInit.IsDialogBoxClosed(Resources)
-            If Not returnObj.ReadyState = 1 Then
+            If Not returnObj.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return returnObj
             End If
@@ -94,7 +94,7 @@ Friend Class AU2x8604
 
             returnObj = My.Component.PreInit.FinalTasks(Resources)
 
-            If Not returnObj.ReadyState = 1 Then
+            If Not returnObj.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return returnObj
             End If
@@ -126,7 +126,7 @@ Friend Class AU2x8604
             Dim returnObj As AssignedUnit.ReadyState
 
             returnObj = My.Component.Init.CommonTasks(Resources, Paths)
-            If Not returnObj.ReadyState = 1 Then
+            If Not returnObj.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "Init")
                 Return returnObj
             End If
@@ -160,7 +160,7 @@ Friend Class AU2x8604
 
             returnObj = My.Component.Init.FinalTasks(Resources, Paths, userParameters)
 
-            If Not returnObj.ReadyState = 1 Then
+            If Not returnObj.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "Init")
                 Return returnObj
             End If
@@ -201,7 +201,7 @@ Friend Class AU2x8604
 
             returnObj = My.Component.InitComplete.FinalTasks(Resources, Paths)
 
-            If Not returnObj.ReadyState = 1 Then
+            If Not returnObj.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return returnObj
             End If
@@ -232,14 +232,14 @@ Friend Class AU2x8604
             ' When PowerPoint is gone, the ShowDialogAndStartAgain state and its warning
             ' message go straight back to the caller.
             returnObj = IsPowerPointOpened()
-            If Not returnObj.ReadyState = 1 Then
+            If Not returnObj.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnObj
             End If
 
             returnObj = My.Component.PreTest.FinalTasks(Resources)
 
-            If Not returnObj.ReadyState = 1 Then
+            If Not returnObj.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnObj
             End If
@@ -323,11 +323,11 @@ Friend Class AU2x8604
             ' When the common tasks fail, the files are closed only for state 0. Application
             ' settings are restored for every failing state, but presentation settings are
             ' not.
-            If Not returnObj.ReadyState = 1 Then
+            If Not returnObj.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Tests On file name requested
-                If returnObj.ReadyState = 0 Then
+                If returnObj.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim returnObjClose As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If Not returnObjClose.ReadyState = 1 Then
+                    If Not returnObjClose.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return returnObjClose
@@ -347,7 +347,7 @@ Friend Class AU2x8604
 
             ' Closing other Opened Files in JalralorFolder (class work file )
             returnObj = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If Not returnObj.ReadyState = 1 Then
+            If Not returnObj.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return returnObj
             End If
@@ -357,7 +357,7 @@ Friend Class AU2x8604
 
             ' Tests On file name requested
             returnObj = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-            If Not returnObj.ReadyState = 1 Then
+            If Not returnObj.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return returnObj
             End If
@@ -366,7 +366,7 @@ Friend Class AU2x8604
             My.Component.TestComplete.QuitAppForHiddenPresentation()
 
             returnObj = My.Component.TestComplete.FinalTasks(Resources, Paths)
-            If Not returnObj.ReadyState = 1 Then
+            If Not returnObj.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return returnObj
             End If

@@ -77,7 +77,7 @@ Friend Class AU2x8611
             readyState = My.Component.PreInit.isApplicationInstalled(Me.Resources)
             ' A ReadyState other than 1 is returned to the caller unchanged. MyBase.PreInit is
             ' only reached when every check returned 1.
-            If readyState.ReadyState <> 1 Then
+            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreInit")
                 Return readyState
             End If
@@ -86,7 +86,7 @@ Friend Class AU2x8611
             ' Test si une boite de dialogue est ouverte alors que ce n'est pas prévu - Equivalente à la fonction Control_Boite_Popup
             'COMMENCEMENT Bloc de code n° 2 Vérifie que toutes les boites de dialogue sont fermées
             readyState = My.Component.PreInit.IsDialogBoxClosed(Me.Resources)
-            If readyState.ReadyState <> 1 Then
+            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreInit")
                 Return readyState
             End If
@@ -98,7 +98,7 @@ Friend Class AU2x8611
             ' returns at one of the earlier checks, it stays unset.
             userParameters = My.Component.PreInit.SaveParamApplication(Me.Resources)
             readyState = My.Component.PreInit.FinalTasks(Me.Resources)
-            If readyState.ReadyState <> 1 Then
+            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreInit")
                 Return readyState
             End If
@@ -146,7 +146,7 @@ Friend Class AU2x8611
             ' Tâches communes à ce projet
             'COMMENCEMENT Bloc de code n°3 commoneTask
             oReadyState = My.Component.Init.CommonTasks(Me.Resources, Me.Paths)
-            If oReadyState.ReadyState <> 1 Then
+            If oReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString(), "Init")
                 Return oReadyState
             End If
@@ -248,7 +248,7 @@ Friend Class AU2x8611
             My.Component.InitComplete.testSave = False
             Dim readyState As Client.Plugin.Base.AssignedUnit.ReadyState
             readyState = My.Component.InitComplete.FinalTasks(Me.Resources, Me.Paths)
-            If readyState.ReadyState <> 1 Then
+            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "InitComplete")
                 Return readyState
             End If
@@ -295,7 +295,7 @@ Friend Class AU2x8611
             'COMMENCEMENT Bloc de code n°9 -precommontesk -
             Dim readyState As Client.Plugin.Base.AssignedUnit.ReadyState
             readyState = My.Component.PreTest.CommonTasks(Me.Resources)
-            If readyState.ReadyState <> 1 Then
+            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
@@ -303,22 +303,22 @@ Friend Class AU2x8611
             ' The presentation field is passed in and checked by the calls that follow.
             ' IsPresentationActive and TagOk both depend on it.
             readyState = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, presentation, Me.Resources.GetStringValue("File_DestinationName_1"))
-            If readyState.ReadyState <> 1 Then
+            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
             readyState = My.Component.PreTest.IsPresentationActive(Me.Resources, presentation)
-            If readyState.ReadyState <> 1 Then
+            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
             readyState = My.Component.PreTest.TagOk(Me.Resources, presentation)
-            If readyState.ReadyState <> 1 Then
+            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
             readyState = My.Component.PreTest.FinalTasks(Me.Resources)
-            If readyState.ReadyState <> 1 Then
+            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
@@ -438,17 +438,17 @@ Friend Class AU2x8611
             'COMMENCEMENT Bloc de code n°10a testcomplete
             Dim readyState As Client.Plugin.Base.AssignedUnit.ReadyState
             readyState = My.Component.TestComplete.CommonTasks(Me.Resources)
-            If readyState.ReadyState <> 1 Then
+            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only ReadyState 0 triggers closing the files in the working and template
                 ' folders. Any other value other than 1 skips straight to restoring the
                 ' application parameters.
-                If readyState.ReadyState = 0 Then
+                If readyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
 
                     Dim closeReadyState As Client.Plugin.Base.AssignedUnit.ReadyState
                     closeReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)
                     ' If closing fails, RestoreParamApplication is called before its state is
                     ' returned.
-                    If closeReadyState.ReadyState <> 1 Then
+                    If closeReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         My.Component.TestComplete.RestoreParamApplication(userParameters)
                         FinTrace(Me.GetType.ToString, "TestComplete")
                         Return closeReadyState
@@ -473,7 +473,7 @@ Friend Class AU2x8611
 
             'COMMENCEMENT Bloc de code 14 Fermeture des fichiers qui n'ont rien à voir avec la ppt ouverte
             readyState = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
-            If readyState.ReadyState <> 1 Then
+            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "TestComplete")
                 Return readyState
             End If
@@ -482,7 +482,7 @@ Friend Class AU2x8611
             ' On this path the application parameters are restored before the folder files are
             ' closed. The early-exit path above closes first and restores after.
             readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Paths.TemplateFolder(Me.Resources), Me.Resources)
-            If readyState.ReadyState <> 1 Then
+            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "TestComplete")
                 Return readyState
             End If
@@ -494,7 +494,7 @@ Friend Class AU2x8611
             ' Dernière chose à faire pour compléter un Test
 
             readyState = My.Component.TestComplete.FinalTasks(Me.Resources, Me.Paths)
-            If readyState.ReadyState <> 1 Then
+            If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "TestComplete")
                 Return readyState
             End If

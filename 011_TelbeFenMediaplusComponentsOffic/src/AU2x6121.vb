@@ -102,13 +102,13 @@ Friend Class AU2x6121
             Dim rdy As AssignedUnit.ReadyState = My.Component.PreInit.isApplicationInstalled(Me.Resources)
             ' Any state other than 1 stops the phase here and is returned to the caller as is.
             ' When that happens, userParameters has not been saved yet and stays Nothing.
-            If rdy.ReadyState <> 1 Then
+            If rdy.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return rdy
             End If
 
             rdy = My.Component.PreInit.IsDialogBoxClosed(Me.Resources)
-            If rdy.ReadyState <> 1 Then
+            If rdy.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return rdy
             End If
@@ -121,7 +121,7 @@ Friend Class AU2x6121
             userParameters = My.Component.PreInit.SaveParamApplication(Resources)
 
             rdy = My.Component.PreInit.FinalTasks(Resources)
-            If rdy.ReadyState <> 1 Then
+            If rdy.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return rdy
             End If
@@ -159,7 +159,7 @@ REM --> Fin trace (FinTrace sera automatiquement éxécuté avant chaque RETURN 
         Try
             Dim rdy As AssignedUnit.ReadyState = My.Component.Init.CommonTasks(Resources, Paths)
             ' Returning here skips MyBase.Init as well as the snapshot and the new presentation.
-            If rdy.ReadyState <> 1 Then
+            If rdy.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "Init")
                 Return rdy
             End If
@@ -260,7 +260,7 @@ REM --> Fin trace
             Dim rdy As AssignedUnit.ReadyState = My.Component.InitComplete.FinalTasks(Resources, Paths)
             ' A non-1 state from FinalTasks returns before MyBase.InitComplete, with the title
             ' slide already added.
-            If rdy.ReadyState <> 1 Then
+            If rdy.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return rdy
             End If
@@ -293,7 +293,7 @@ REM --> Fin trace
         Tracehelp.DebutTrace(Me.GetType.ToString, "PreTest")
         Try
             Dim rdy As AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks(Resources)
-            If rdy.ReadyState <> 1 Then
+            If rdy.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rdy
             End If
@@ -305,7 +305,7 @@ REM --> Fin trace
             ' presentation is passed ByRef and is rebound to the open presentation found by name.
             ' SlidesOk and Test then work on that object, not necessarily the one created in Init.
             rdy = IsPresentationActive(presentation)
-            If rdy.ReadyState <> 1 Then
+            If rdy.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rdy
             End If
@@ -313,7 +313,7 @@ REM --> Fin trace
             ' Dans cette Au la présentation constitue la vue édition.
             rdy = My.Component.PreTest.SlidesOk(Resources, presentation, 1)
             ' Returning here ends the pre-test, so Test is not run.
-            If rdy.ReadyState <> 1 Then
+            If rdy.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 ' Termine le test.
                 Return rdy
@@ -321,7 +321,7 @@ REM --> Fin trace
 
             ' Tâches communs à toutes les Au du cours.
             rdy = My.Component.PreTest.FinalTasks(Resources)
-            If rdy.ReadyState <> 1 Then
+            If rdy.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rdy
             End If
@@ -402,15 +402,15 @@ REM --> Fin trace
         Tracehelp.DebutTrace(Me.GetType.ToString, "TestComplete")
         Try
             Dim rdy As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Resources)
-            If rdy.ReadyState <> 1 Then
+            If rdy.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' State 0 from CommonTasks still closes the files in the Jalralor folders. Any
                 ' other non-1 state skips that step. Both paths restore only the application
                 ' parameters, not the presentation ones, and return the CommonTasks state unless
                 ' the close fails, whose state is then returned.
-                If rdy.ReadyState = 0 Then
+                If rdy.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     'Cas où la configuration du focus supérieure ou égale à 800*600.
                     Dim rdyClose As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Paths.TemplateFolder(Resources), Resources)
-                    If rdyClose.ReadyState <> 1 Then
+                    If rdyClose.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         My.Component.TestComplete.RestoreParamApplication(userParameters)
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return rdyClose
@@ -431,7 +431,7 @@ REM --> Fin trace
             ' settings, folder files, hidden application. An early return from any step leaves
             ' every later step undone.
             rdy = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If rdy.ReadyState <> 1 Then
+            If rdy.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return rdy
             End If
@@ -442,7 +442,7 @@ REM --> Fin trace
             ' This runs after application settings are restored. A failure here returns before
             ' QuitAppForHiddenPresentation and FinalTasks.
             rdy = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Paths.TemplateFolder(Resources), Resources)
-            If rdy.ReadyState <> 1 Then
+            If rdy.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return rdy
             End If
@@ -452,7 +452,7 @@ REM --> Fin trace
 
             ' Tâches génériques finales doit être appelé à la fin
             rdy = My.Component.TestComplete.FinalTasks(Resources, Paths)
-            If rdy.ReadyState <> 1 Then
+            If rdy.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return rdy
             End If

@@ -84,7 +84,7 @@ Friend Class AU2x6520
             'Traitements communs
             readyState = My.Component.PreInit.isApplicationInstalled(Resources)
 
-            If readyState.ReadyState <> 1 Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 'Trace du résultat et retour du statut
                 Tracehelp.FinTrace(Me.[GetType]().ToString(), "PreInit")
@@ -95,7 +95,7 @@ Friend Class AU2x6520
 
             readyState = My.Component.PreInit.IsDialogBoxClosed(Resources)
 
-            If readyState.ReadyState <> 1 Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 'Trace du résultat et retour du statut
                 Tracehelp.FinTrace(Me.[GetType]().ToString(), "PreInit")
@@ -112,7 +112,7 @@ Friend Class AU2x6520
 
             readyState = My.Component.PreInit.FinalTasks(Resources)
 
-            If readyState.ReadyState <> 1 Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 'Trace du résultat et retour du statut
                 Tracehelp.FinTrace(Me.[GetType]().ToString(), "PreInit")
@@ -162,7 +162,7 @@ Friend Class AU2x6520
 
             Dim readyState = My.Component.Init.CommonTasks(Resources, Paths)
 
-            If readyState.ReadyState <> 1 Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 'Trace du résultat et retour du statut
                 Tracehelp.FinTrace(Me.[GetType]().ToString(), "Init")
@@ -256,7 +256,7 @@ Friend Class AU2x6520
 
             Dim initCompletestate As AssignedUnit.ReadyState = My.Component.InitComplete.FinalTasks(Resources, Paths)
 
-            If initCompletestate.ReadyState <> 1 Then
+            If initCompletestate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 'Trace du résultat et retour du statut
                 Tracehelp.FinTrace(Me.[GetType]().ToString(), "InitComplete")
@@ -309,7 +309,7 @@ Friend Class AU2x6520
 
             Dim readyState As AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks(Resources)
 
-            If readyState.ReadyState <> 1 Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 'Trace du résultat et retour du statut
                 Tracehelp.FinTrace(Me.[GetType]().ToString(), "PreTest")
@@ -323,7 +323,7 @@ Friend Class AU2x6520
 
             readyState = My.Component.PreTest.GetPresentation(Resources, Paths, presentation, CType(Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
 
-            If readyState.ReadyState <> 1 Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 'Trace du résultat et retour du statut
                 Tracehelp.FinTrace(Me.[GetType]().ToString(), "PreTest")
@@ -342,7 +342,7 @@ Friend Class AU2x6520
 
             readyState = My.Component.PreTest.IsPresentationActive(Resources, presentation)
 
-            If readyState.ReadyState <> 1 Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 'Trace du résultat et retour du statut
                 Tracehelp.FinTrace(Me.[GetType]().ToString(), "PreTest")
@@ -353,7 +353,7 @@ Friend Class AU2x6520
 
             readyState = My.Component.PreTest.TagOk(Resources, presentation)
 
-            If readyState.ReadyState <> 1 Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 'Trace du résultat et retour du statut
                 Tracehelp.FinTrace(Me.[GetType]().ToString(), "PreTest")
@@ -364,7 +364,7 @@ Friend Class AU2x6520
 
             readyState = My.Component.PreTest.SlidesOk(Resources, presentation, 8)
 
-            If readyState.ReadyState <> 1 Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 'Trace du résultat et retour du statut
                 Tracehelp.FinTrace(Me.[GetType]().ToString(), "PreTest")
@@ -375,7 +375,7 @@ Friend Class AU2x6520
 
             readyState = My.Component.PreTest.FinalTasks(Resources)
 
-            If readyState.ReadyState <> 1 Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 'Trace du résultat et retour du statut
                 Tracehelp.FinTrace(Me.[GetType]().ToString(), "PreTest")
@@ -601,7 +601,7 @@ Friend Class AU2x6520
             'Tests communs
             Dim readyState As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Resources)
 
-            If readyState.ReadyState <> 1 Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 ' A ReadyState of 0 converts to False. Only in that case are the files in the
                 ' destination and template folders closed before the application settings are
@@ -610,7 +610,7 @@ Friend Class AU2x6520
 
                     Dim closeState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
 
-                    If closeState.ReadyState <> 1 Then
+                    If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                         My.Component.TestComplete.RestoreParamApplication(userParameters)
                         'Trace du résultat et retour du statut
@@ -642,7 +642,7 @@ Friend Class AU2x6520
             'Ferme les fichiers non fermés
             readyState = My.Component.TestComplete.CloseOtherFiles(Resources)
 
-            If readyState.ReadyState <> 1 Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 'Trace du résultat et retour du statut
                 Tracehelp.FinTrace(Me.[GetType]().ToString(), "TestComplete")
@@ -660,7 +660,7 @@ Friend Class AU2x6520
             ' QuitAppForHiddenPresentation and FinalTasks run.
             readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
 
-            If readyState.ReadyState <> 1 Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 'Trace du résultat et retour du statut
                 Tracehelp.FinTrace(Me.[GetType]().ToString(), "TestComplete")
@@ -673,7 +673,7 @@ Friend Class AU2x6520
 
             readyState = My.Component.TestComplete.FinalTasks(Resources, Paths)
 
-            If readyState.ReadyState <> 1 Then
+            If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 'Trace du résultat et retour du statut
                 Tracehelp.FinTrace(Me.[GetType]().ToString(), "TestComplete")

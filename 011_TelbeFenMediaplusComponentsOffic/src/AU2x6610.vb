@@ -96,13 +96,13 @@ Friend Class AU2x6610
             Dim readystate As AssignedUnit.ReadyState = My.Component.PreInit.isApplicationInstalled(Me.Resources)
             ' A ReadyState of 1 means ok. Any other value is returned as is and skips every later
             ' step of the phase, including the settings save.
-            If (readystate.ReadyState <> 1) Then
+            If (readystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return readystate
             End If
 
             readystate = My.Component.PreInit.IsDialogBoxClosed(Me.Resources)
-            If (readystate.ReadyState <> 1) Then
+            If (readystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return readystate
             End If
@@ -116,7 +116,7 @@ Friend Class AU2x6610
             Me.userParameters = My.Component.PreInit.SaveParamApplication(Me.Resources)
 
             readystate = My.Component.PreInit.FinalTasks(Me.Resources)
-            If (readystate.ReadyState <> 1) Then
+            If (readystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return readystate
             End If
@@ -158,7 +158,7 @@ Friend Class AU2x6610
         Try
 
             Dim readyState As AssignedUnit.ReadyState = My.Component.Init.CommonTasks(Me.Resources, Me.Paths)
-            If (readyState.ReadyState <> 1) Then
+            If (readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Init")
                 Return readyState
             End If
@@ -230,7 +230,7 @@ Friend Class AU2x6610
 
             Dim readyState As AssignedUnit.ReadyState = My.Component.InitComplete.FinalTasks(Me.Resources,
                                                         Me.Paths)
-            If (readyState.ReadyState <> 1) Then
+            If (readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return readyState
             End If
@@ -265,7 +265,7 @@ Friend Class AU2x6610
             ' Each check stops at the first state other than 1. Test relies on this chain having
             ' accepted Me.presentation.
             Dim readyState As AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks(Me.Resources)
-            If (readyState.ReadyState <> 1) Then
+            If (readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
@@ -276,27 +276,27 @@ Friend Class AU2x6610
                    Me.Paths,
                    Me.presentation,
                    Me.Resources.GetStringValue("File_DestinationName_1"))
-            If (readyState.ReadyState <> 1) Then
+            If (readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
 
             readyState = My.Component.PreTest.IsPresentationActive(Me.Resources,
                                                                presentation)
-            If (readyState.ReadyState <> 1) Then
+            If (readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
 
             readyState = My.Component.PreTest.TagOk(Me.Resources,
                                      Me.presentation)
-            If (readyState.ReadyState <> 1) Then
+            If (readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
 
             readyState = My.Component.PreTest.FinalTasks(Me.Resources)
-            If (readyState.ReadyState <> 1) Then
+            If (readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return readyState
             End If
@@ -378,10 +378,10 @@ Friend Class AU2x6610
             ' folders is closed first. If that close fails, the application settings are
             ' restored and its state is returned.
             Dim readystate As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Me.Resources)
-            If (readystate.ReadyState <> 1) Then
-                If (readystate.ReadyState = 0) Then
+            If (readystate.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
+                If (readystate.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None) Then
                     Dim readyState2 As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-                    If (readyState2.ReadyState <> 1) Then
+                    If (readyState2.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                         My.Component.TestComplete.RestoreParamApplication(Me.userParameters)
                         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return readyState2

@@ -72,7 +72,7 @@ Class AU2x8308
             ' Exception non gérée (créée)
             Dim taskEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
             ' Each phase uses its own number, and these literals must match enuExceptionNumber.
-            taskEx.ErrorNumber = 74531725
+            taskEx.ErrorNumber = enuExceptionNumber.AU2x8308_preinit_error
             Trace.TraceError("Error : " & taskEx.ToString)
             Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
             Throw taskEx
@@ -121,7 +121,7 @@ Class AU2x8308
         Catch ex As Exception
             ' Exception non gérée (créée)
             Dim taskEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            taskEx.ErrorNumber = 74531726
+            taskEx.ErrorNumber = enuExceptionNumber.AU2x8308_init_error
             Trace.TraceError("Error : " & taskEx.ToString)
             Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Init")
             Throw taskEx
@@ -155,7 +155,7 @@ Class AU2x8308
         Catch ex As Exception
             ' Exception non gérée (créée)
             Dim taskEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            taskEx.ErrorNumber = 74531727
+            taskEx.ErrorNumber = enuExceptionNumber.AU2x8308_initcomplete_error
             Trace.TraceError("Error : " & taskEx.ToString)
             Tools.Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
             Throw taskEx
@@ -240,7 +240,7 @@ Class AU2x8308
         Catch ex As Exception
             ' Exception non gérée (créée)
             Dim taskEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
-            taskEx.ErrorNumber = 74531728
+            taskEx.ErrorNumber = enuExceptionNumber.AU2x8308_pretest_error
             Trace.TraceError("Error : " & taskEx.ToString)
             Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw taskEx
@@ -328,7 +328,7 @@ Class AU2x8308
             Throw
         Catch ex As Exception
             Dim taskEx As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
-            taskEx.ErrorNumber = 74531729
+            taskEx.ErrorNumber = enuExceptionNumber.AU2x8308_test_error
             Trace.TraceError("Error : " & taskEx.ToString)
             Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test")
             Throw taskEx
@@ -403,7 +403,7 @@ Class AU2x8308
         Catch ex As Exception
             ' Exception non gérée (créée)
             Dim taskEx As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
-            taskEx.ErrorNumber = 74531730
+            taskEx.ErrorNumber = enuExceptionNumber.AU2x8308_testcomplete_error
             Trace.TraceError("Error : " & taskEx.ToString)
             Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw taskEx
@@ -419,10 +419,6 @@ Class AU2x8308
         Return MyBase.TestComplete
     End Function
 
-    ''' <summary>
-    ''' These values repeat the literal numbers set in the catch blocks, which do not reference the
-    ''' enum, so both must be changed together.
-    ''' </summary>
     Friend Enum enuExceptionNumber
         ''' <summary>Exception lors du PreInit</summary>
         AU2x8308_preinit_error = 74531725

@@ -46,9 +46,9 @@ Class AU2x8521
 
 
     ''' <summary>
-    ''' Each member's value matches the ErrorNumber set in the catch block of the method it
-    ''' names, numbered upward from 74532055. PreInit uses 74532055, Init 74532056, and so on up
-    ''' to CheckTransition at 74532061. Keep the literals and this order in step.
+    ''' The ErrorNumber set in the catch block of the method each member names, numbered upward
+    ''' from 74532055. PreInit uses 74532055, Init 74532056, and so on up to CheckTransition at
+    ''' 74532061.
     ''' </summary>
     Friend Enum enuExceptionNumber
         AU2x8521_preinit_error = 74532055
@@ -117,7 +117,7 @@ Class AU2x8521
 
             Dim NewException As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " + Me.GetType.ToString(), ex)
 
-            NewException.ErrorNumber = 74532055
+            NewException.ErrorNumber = enuExceptionNumber.AU2x8521_preinit_error
 
             Trace.TraceError("Error : " + NewException.ToString())
 
@@ -196,7 +196,7 @@ Class AU2x8521
 
             Dim NewException As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " + Me.GetType.ToString(), ex)
 
-            NewException.ErrorNumber = 74532056
+            NewException.ErrorNumber = enuExceptionNumber.AU2x8521_init_error
 
             Trace.TraceError("Error : " + NewException.ToString())
 
@@ -253,7 +253,7 @@ Class AU2x8521
 
             Dim NewException As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " + Me.GetType.ToString(), ex)
 
-            NewException.ErrorNumber = 74532057
+            NewException.ErrorNumber = enuExceptionNumber.AU2x8521_initcomplete_error
 
             Trace.TraceError("Error : " + NewException.ToString())
 
@@ -367,7 +367,7 @@ Class AU2x8521
 
             Dim NewException As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " + Me.GetType.ToString(), ex)
 
-            NewException.ErrorNumber = 74532058
+            NewException.ErrorNumber = enuExceptionNumber.AU2x8521_pretest_error
 
             Trace.TraceError("Error : " + NewException.ToString())
 
@@ -538,7 +538,7 @@ Class AU2x8521
 
             Dim NewException As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " + Me.GetType.ToString(), ex)
 
-            NewException.ErrorNumber = 74532059
+            NewException.ErrorNumber = enuExceptionNumber.AU2x8521_test_error
 
             Trace.TraceError("Error : " + NewException.ToString())
 
@@ -676,7 +676,7 @@ Class AU2x8521
         Catch ex As Exception
 
             Dim NewException As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " + Me.GetType.ToString(), ex)
-            NewException.ErrorNumber = 74532060
+            NewException.ErrorNumber = enuExceptionNumber.AU2x8521_testcomplete_error
 
             Trace.TraceError("Error : " + NewException.ToString())
 
@@ -738,7 +738,7 @@ Class AU2x8521
 
         Catch ex As Exception
             Dim appError As WindowsApplicationException = New WindowsApplicationException("Une erreur est survenue durant la vérification de la fonction CheckTransition du point : " + Me.GetType().ToString(), ex)
-            appError.ErrorNumber = 74532061
+            appError.ErrorNumber = enuExceptionNumber.AU2x8521_checktransition_error
 
             'Trace error
             Trace.TraceError("Error : " + appError.ToString())

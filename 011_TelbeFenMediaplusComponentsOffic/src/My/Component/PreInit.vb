@@ -96,9 +96,7 @@ Friend NotInheritable Class PreInit
             Throw
         Catch ex As Exception
             Dim bunEx As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue dans la fonction IsApplicationStarted du PreInit", ex)
-            ' This literal equals PreInit_IsApplicationStarted_Error, and the two must be kept in
-            ' step.
-            bunEx.ErrorNumber = 32492605
+            bunEx.ErrorNumber = CInt(PreInit.enuExceptionNumber.PreInit_IsApplicationStarted_Error)
             Trace.TraceError("Error : " & bunEx.ToString)
             Tracehelp.FinTrace("PreInit", "IsApplicationStarted")
             Throw bunEx

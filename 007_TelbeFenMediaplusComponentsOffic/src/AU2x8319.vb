@@ -335,7 +335,7 @@ Friend Class AU2x8319
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_SRF")
-                Return New ReadyState(1)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
             '-- Vérifier la présence d'objets OLE sur la diapositive
             For i As Integer = 1 To presentation.Slides(4).Shapes.Count
@@ -346,7 +346,7 @@ Friend Class AU2x8319
                     result.Score = 0
                     result.Message = Me.Resources.GetStringValue("Html_Response_C")
                     TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_C")
-                    Return New ReadyState(1)
+                    Return New ReadyState(ReadyState.EnuReadyState.Ok)
                 End If
             Next
 
@@ -358,7 +358,7 @@ Friend Class AU2x8319
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                Return New ReadyState(1)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             '-- Vérifie s'il y a trop de photos
@@ -366,7 +366,7 @@ Friend Class AU2x8319
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New ReadyState(1)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             '-- Vérifie si la photo à la bonne taille
@@ -374,7 +374,7 @@ Friend Class AU2x8319
                 result.Score = 0
                 result.Message = Me.Resources.GetStringValue("Html_Response_D")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
-                Return New ReadyState(1)
+                Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             ' Les 5 catégories ont été respectées.
@@ -396,7 +396,7 @@ Friend Class AU2x8319
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New ReadyState(1)
+        Return New ReadyState(ReadyState.EnuReadyState.Ok)
     End Function
 #End Region
 

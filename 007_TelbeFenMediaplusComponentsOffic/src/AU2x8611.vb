@@ -379,7 +379,7 @@ Friend Class AU2x8611
                     FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
                     ' A wrong answer still returns ReadyState 1. A score of 0 is a valid graded
                     ' result, not an error, so the caller reads result.Score and result.Message.
-                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(1)
+                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
                 End If
 
@@ -389,7 +389,7 @@ Friend Class AU2x8611
                     result.Score = 0
                     result.Message = Me.Resources.GetStringValue("Html_Response_SRF")
                     FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(1)
+                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
                 End If
 
@@ -415,7 +415,7 @@ Friend Class AU2x8611
         End Try
 
         FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New Client.Plugin.Base.AssignedUnit.ReadyState(1)
+        Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
 
     End Function

@@ -371,7 +371,7 @@ REM --> Fin trace
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_A")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return New AssignedUnit.ReadyState(1) ' --> Sortie Sub[AU2x6121 Dernière diapositive]
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok) ' --> Sortie Sub[AU2x6121 Dernière diapositive]
             End If
             result.Score = 100
             result.Message = Resources.HtmlWellDone
@@ -389,7 +389,7 @@ REM --> Fin trace
 REM --> Fin trace
         Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
         ' Reached only when the theme matched and the score was set to 100.
-        Return New AssignedUnit.ReadyState(1) ' --> Sortie Sub[AU2x6121 Dernière diapositive]
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok) ' --> Sortie Sub[AU2x6121 Dernière diapositive]
     End Function
 
     ''' <summary>
@@ -531,14 +531,14 @@ REM --> Fin trace
                     Tracehelp.FinTrace(Me.GetType.ToString, "IsPresentationActive", "General_Message_C")
                     ' State 2 means the learner's presentation is no longer open. The warning
                     ' content travels with the state.
-                    Return New AssignedUnit.ReadyState(2, buttons) ' --> Sortie Sub Test
+                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, buttons) ' --> Sortie Sub Test
                 End If
                 Tracehelp.FinTrace(Me.GetType.ToString, "IsPresentationActive", "General_Message_A")
                 ' State 3 means the presentation is open but another one is active.
-                Return New AssignedUnit.ReadyState(3, buttons) ' --> Sortie Sub Test
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.CancelWithComment, buttons) ' --> Sortie Sub Test
             End If
             Tracehelp.FinTrace(Me.GetType.ToString, "IsPresentationActive", "Ok")
-            Return New AssignedUnit.ReadyState(1)
+            Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
         Catch exWindows As WindowsApplicationException
             Tracehelp.FinTrace(Me.GetType.ToString, "IsPresentationActive")

@@ -72,7 +72,7 @@ Namespace My.Component
                     ' Path "" means the presentation was never saved to disk. Saved = 0 is
                     ' msoFalse, meaning it has unsaved changes. Only presentations meeting both
                     ' are closed.
-                    If ApplicationManager.Application.Presentations(i).Path = "" And ApplicationManager.Application.Presentations(i).Saved = 0 Then
+                    If ApplicationManager.Application.Presentations(i).Path = "" And ApplicationManager.Application.Presentations(i).Saved = Microsoft.Office.Core.MsoTriState.msoFalse Then
                         ApplicationManager.Application.Presentations(i).Close()
                     End If
                 Next
@@ -240,7 +240,7 @@ Namespace My.Component
                     ' Saved = -1 is msoTrue. A presentation that is hidden and has no pending
                     ' changes is tolerated. Any other one stops the check at the first match and
                     ' asks the trainee to close it by hand.
-                    If Not (pres.Windows.Count = 0 And pres.Saved = -1) Then
+                    If Not (pres.Windows.Count = 0 And pres.Saved = Microsoft.Office.Core.MsoTriState.msoTrue) Then
                         msgContent.Message = resources.GetStringValue("General_Message_AO").Replace("%crlf%", vbCrLf)
                         msgContent.Title = resources.GetStringValue("MessageBox_Title_Warning")
                         msgContent.Buttons = Windows.Forms.MessageBoxButtons.OK

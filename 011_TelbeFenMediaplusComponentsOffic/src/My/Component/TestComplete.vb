@@ -202,7 +202,7 @@ Namespace My.Component
                     ' Saved = -1 is msoTrue. A presentation that is hidden and has no pending
                     ' changes is tolerated. Any other one stops the check at the first match and
                     ' asks the trainee to close it by hand.
-                    If Not (pres.Windows.Count = 0 And pres.Saved = -1) Then
+                    If Not (pres.Windows.Count = 0 And pres.Saved = Microsoft.Office.Core.MsoTriState.msoTrue) Then
                         msgContent.Message = resources.GetStringValue("General_Message_AO").Replace("%crlf%", vbCrLf)
                         msgContent.Title = resources.GetStringValue("MessageBox_Title_Warning")
                         msgContent.Buttons = Windows.Forms.MessageBoxButtons.OK

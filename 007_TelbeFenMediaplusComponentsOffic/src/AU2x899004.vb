@@ -142,7 +142,7 @@ Friend Class AU2x899004
             'copie du fichier
             Base.Component.FileSystem.FileCopy(oFoInfos, False)
 
-            '21/03/2018 - JIRA EDI52-651 - Ajout de l'extraction de l'animation exclusivement en local tant que dossier privé (pour la version publique, il est copié puis supprimé lors de l'init de l'exercice après décryptage).
+            '21/03/2018 - Ajout de l'extraction de l'animation exclusivement en local tant que dossier privé (pour la version publique, il est copié puis supprimé lors de l'init de l'exercice après décryptage).
             Base.Component.FileSystem.ExtractFile(Path.Combine(oFoInfos.SourceFolder, Resources.GetStringValue("File_SourceName_1")), oFoInfos.DestinationFolder, True)
 
             ' This runs only after the copy and the extraction succeed. If either throws, no

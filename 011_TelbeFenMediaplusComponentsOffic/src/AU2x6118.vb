@@ -281,7 +281,7 @@ Friend Class AU2x6118
         Try
             ' SlideSize is compared as a raw number with 3, the PpSlideSizeType value for A4
             ' paper. Any other size, custom sizes included, scores 0.
-            If presentation.PageSetup.SlideSize <> Microsoft.Office.Interop.PowerPoint.PpSlideSizeType.ppSlideSizeA4Paper Then ' Life 60410
+            If presentation.PageSetup.SlideSize <> Microsoft.Office.Interop.PowerPoint.PpSlideSizeType.ppSlideSizeA4Paper Then
                 ' Test echoue
                 result.Score = 0
                 result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_A")

@@ -10,7 +10,7 @@ Imports System.Runtime.InteropServices
 Imports TelbeFen.Mediaplus.Client.Plugin.Interfaces.AssignedUnit
 Imports Microsoft.Office.Core
 Imports TelbeFen.Common
-Imports W = Microsoft.Office.Interop.PowerPoint
+Imports PowerPointInterop = Microsoft.Office.Interop.PowerPoint
 ''' <summary>
 ''' Checker for one exercise. Each phase either returns a ReadyState from a failed step or ends by
 ''' delegating to the base class, and only a fully successful phase reaches the base call.
@@ -36,7 +36,7 @@ Friend Class AU2x6320
     Dim userParameters As UserParameters
     Dim returnPicture As Tag.ShapeState
     Dim tag As New Tag
-    Dim presentation As W.Presentation = Nothing
+    Dim presentation As PowerPointInterop.Presentation = Nothing
 
     Public Overrides ReadOnly Property Guid As System.Guid
         Get
@@ -134,7 +134,7 @@ Friend Class AU2x6320
             ' false) and with a window (WithWindow true). The window is maximized only when a
             ' presentation came back.
             If Not presentation Is Nothing Then
-                My.Component.ApplicationManager.Application.ActiveWindow.WindowState = W.PpWindowState.ppWindowMaximized
+                My.Component.ApplicationManager.Application.ActiveWindow.WindowState = PowerPointInterop.PpWindowState.ppWindowMaximized
             End If
 
             'Sauvegarde des Options de la présentation
@@ -172,7 +172,7 @@ Friend Class AU2x6320
             My.Component.InitComplete.CommonTasks(presentation)
             ' Tags the shapes of slide 4, the slide that PreTest and Test inspect.
             My.Component.InitComplete.TagShapes(My.Component.ApplicationManager.Application.ActivePresentation, 4, False)
-            My.Component.InitComplete.ActiveSlide(W.PpViewType.ppViewNormal, 4, True)
+            My.Component.InitComplete.ActiveSlide(PowerPointInterop.PpViewType.ppViewNormal, 4, True)
             ' Saves the working file right after tagging, before FinalTasks runs.
             My.Component.ApplicationManager.Application.CommandBars.ExecuteMso("FileSave")
             Dim readyState As ReadyState = My.Component.InitComplete.FinalTasks(Resources, Paths)

@@ -8,7 +8,7 @@ Imports TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.Tool
 Imports ax_AU = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits
 Imports pre = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.PreInit
 Imports comp = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component
-Imports a1 = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit
+Imports AssignedUnit = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit
 
 Friend Class AU2x6404
     Inherits AssignedUnitModel
@@ -56,7 +56,7 @@ Friend Class AU2x6404
     ''' <summary>
     ''' Cette fonction permet de faire des actions avant le chargement des présentations
     ''' </summary>
-    Public Overrides Function PreInit() As a1.ReadyState
+    Public Overrides Function PreInit() As AssignedUnit.ReadyState
         ' Each stage traces entry and must trace exit on every return and rethrow.
         Tracehelp.DebutTrace(Me.GetType.ToString, "PreInit")
         Try
@@ -64,13 +64,13 @@ Friend Class AU2x6404
             ' remaining steps and the base call.
             Dim ready = pre.isApplicationInstalled(Me.Resources)
 
-            If ready.ReadyState <> a1.ReadyState.EnuReadyState.Ok Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return ready
             End If
 
             ready = pre.IsDialogBoxClosed(Resources)
-            If ready.ReadyState <> a1.ReadyState.EnuReadyState.Ok Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return ready
             End If
@@ -82,7 +82,7 @@ Friend Class AU2x6404
             userParameters = pre.SaveParamApplication(Me.Resources)
 
             ready = pre.FinalTasks(Me.Resources)
-            If ready.ReadyState <> a1.ReadyState.EnuReadyState.Ok Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return ready
             End If
@@ -105,13 +105,13 @@ Friend Class AU2x6404
     ''' <summary>
     ''' Cette fonction permet de faire des actions lors de l'initialisation
     ''' </summary>
-    Public Overrides Function Init() As a1.ReadyState
+    Public Overrides Function Init() As AssignedUnit.ReadyState
         Tracehelp.DebutTrace(Me.GetType.ToString, "Init")
         Dim fileInfos As FileInfos
         Dim folderInfos As FolderInfos
         Try
             Dim ready = comp.Init.CommonTasks(Resources, Paths)
-            If ready.ReadyState <> a1.ReadyState.EnuReadyState.Ok Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "Init")
                 Return ready
             End If
@@ -158,7 +158,7 @@ Friend Class AU2x6404
     ''' <summary>
     ''' Cette fonction permet de faire des actions à la fin de l'initialisation
     ''' </summary>
-    Public Overrides Function InitComplete() As a1.ReadyState
+    Public Overrides Function InitComplete() As AssignedUnit.ReadyState
         Tracehelp.DebutTrace(Me.GetType.ToString, "InitComplete")
         Try
             comp.InitComplete.CommonTasks(presentation)
@@ -171,7 +171,7 @@ Friend Class AU2x6404
             comp.ApplicationManager.Application.CommandBars.ExecuteMso("FileSave")
 
             Dim ready = comp.InitComplete.FinalTasks(Resources, Paths)
-            If ready.ReadyState <> a1.ReadyState.EnuReadyState.Ok Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return ready
             End If
@@ -192,11 +192,11 @@ Friend Class AU2x6404
     ''' <summary>
     ''' Cette fonction permet de faire des actions avant le test
     ''' </summary>
-    Public Overrides Function PreTest() As a1.ReadyState
+    Public Overrides Function PreTest() As AssignedUnit.ReadyState
         Tracehelp.DebutTrace(Me.GetType.ToString, "PreTest")
         Try
             Dim ready = comp.PreTest.CommonTasks(Me.Resources)
-            If ready.ReadyState <> a1.ReadyState.EnuReadyState.Ok Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ready
             End If
@@ -205,44 +205,44 @@ Friend Class AU2x6404
             comp.ApplicationManager.Activate(False)
 
             ready = comp.PreTest.GetPresentation(Resources, Paths, presentation, Resources.GetStringValue("File_DestinationName_1"))
-            If ready.ReadyState <> a1.ReadyState.EnuReadyState.Ok Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ready
             End If
 
             ready = comp.PreTest.IsPresentationActive(Resources, presentation)
-            If ready.ReadyState <> a1.ReadyState.EnuReadyState.Ok Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ready
             End If
 
             ready = comp.PreTest.TagOk(Resources, presentation)
-            If ready.ReadyState <> a1.ReadyState.EnuReadyState.Ok Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ready
             End If
 
             ' The presentation must still pass the slide check with 5 as its expected value.
             ready = comp.PreTest.SlidesOk(Resources, presentation, 5)
-            If ready.ReadyState <> a1.ReadyState.EnuReadyState.Ok Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ready
             End If
 
             ready = comp.PreTest.ObjectDeletedOrAdded(Resources, presentation, 4, "JALRALOR2", True, 1, Me.Resources.GetBaseStringValue("Var_ObjectName1"))
-            If ready.ReadyState <> a1.ReadyState.EnuReadyState.Ok Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ready
             End If
 
             ready = comp.PreTest.SeriesGraph(Resources, presentation, Paths)
-            If ready.ReadyState <> a1.ReadyState.EnuReadyState.Ok Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ready
             End If
 
             ready = comp.PreTest.FinalTasks(Resources)
-            If ready.ReadyState <> a1.ReadyState.EnuReadyState.Ok Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ready
             End If
@@ -264,7 +264,7 @@ Friend Class AU2x6404
     ''' <summary>
     ''' Cette fonction permet d'effectuer des tests lorsque l'utilisateur clique sur "Vérifier"
     ''' </summary>
-    Public Overrides Function Test(ByRef result As TelbeFen.Mediaplus.Client.Plugin.Interfaces.AssignedUnit.Result) As a1.ReadyState
+    Public Overrides Function Test(ByRef result As TelbeFen.Mediaplus.Client.Plugin.Interfaces.AssignedUnit.Result) As AssignedUnit.ReadyState
         Tracehelp.DebutTrace(Me.GetType.ToString, "Test")
         ' A new Result always replaces whatever the caller passed in.
         result = New TelbeFen.Mediaplus.Client.Plugin.Interfaces.AssignedUnit.Result()
@@ -275,7 +275,7 @@ Friend Class AU2x6404
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_A")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return New a1.ReadyState(a1.ReadyState.EnuReadyState.Ok)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Scoring is all or nothing, 0 or 100.
@@ -293,22 +293,22 @@ Friend Class AU2x6404
             Throw globalEx
         End Try
         Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New a1.ReadyState(a1.ReadyState.EnuReadyState.Ok)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     ''' <summary>
     ''' Cette fonction permet de faire des actions lorsque l'utilisateur quitte l'unité
     ''' </summary>
-    Public Overrides Function TestComplete() As a1.ReadyState
+    Public Overrides Function TestComplete() As AssignedUnit.ReadyState
         Tracehelp.DebutTrace(Me.GetType.ToString, "TestComplete")
         Try
             Dim ready = comp.TestComplete.CommonTasks(Me.Resources)
-            If ready.ReadyState <> a1.ReadyState.EnuReadyState.Ok Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' On Ko, files left open in the working and template folders are closed first;
                 ' if that fails, its own state is returned instead.
-                If ready.ReadyState = a1.ReadyState.EnuReadyState.None Then
+                If ready.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim isJalralorFilesClosed = comp.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Resources), Resources)
-                    If isJalralorFilesClosed.ReadyState <> a1.ReadyState.EnuReadyState.Ok Then
+                    If isJalralorFilesClosed.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         comp.TestComplete.RestoreParamApplication(userParameters)
                         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return isJalralorFilesClosed
@@ -326,7 +326,7 @@ Friend Class AU2x6404
             comp.TestComplete.RestoreParamPresentation(userParameters)
             comp.TestComplete.CloseWorkingFile(Me.Resources, 1)
             ready = comp.TestComplete.CloseOtherFiles(Me.Resources)
-            If ready.ReadyState <> a1.ReadyState.EnuReadyState.Ok Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return ready
             End If
@@ -335,7 +335,7 @@ Friend Class AU2x6404
             comp.TestComplete.RestoreParamApplication(userParameters)
 
             Dim isJalralorFilesClosed2 = comp.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Resources), Resources)
-            If isJalralorFilesClosed2.ReadyState <> a1.ReadyState.EnuReadyState.Ok Then
+            If isJalralorFilesClosed2.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return isJalralorFilesClosed2
             End If
@@ -343,7 +343,7 @@ Friend Class AU2x6404
             comp.TestComplete.QuitAppForHiddenPresentation()
 
             ready = comp.TestComplete.FinalTasks(Resources, Paths)
-            If ready.ReadyState <> a1.ReadyState.EnuReadyState.Ok Then
+            If ready.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return ready
             End If

@@ -3,7 +3,7 @@ Imports TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.Tool
 Imports TelbeFen.Common.Exceptions
 Imports TelbeFen.Mediaplus.Client.Plugin.Base
 Imports TelbeFen.Mediaplus.Client.Plugin.Base.Component
-Imports JALRALOR2 = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.ApplicationManager
+Imports ApplicationManager = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.My.Component.ApplicationManager
 
 ''' <summary> 
 ''' UA2X-6416 / UA : Créer un lien hypertexte vers un autre emplacement de la présentation
@@ -212,14 +212,14 @@ Class AU2x6416
 			'--------------------------------------------------------
 			'ouverture de Powerpoint avec la présentation
 			'--------------------------------------------------------
-			JALRALOR2.Application.Activate()
+			ApplicationManager.Application.Activate()
 			' The copy named by File_DestinationName_1 is opened, not the source file, so the
 			' learner works on the copy in the component folder.
-			presentation = JALRALOR2.Application.Presentations.Open(Me.Paths.WorkingFile(Me.resources, resources.GetStringValue("File_DestinationName_1")))
+			presentation = ApplicationManager.Application.Presentations.Open(Me.Paths.WorkingFile(Me.resources, resources.GetStringValue("File_DestinationName_1")))
 
 			' The window is maximised only when Open returned a presentation.
 			If Not presentation Is Nothing Then
-				JALRALOR2.Application.ActiveWindow.WindowState = Microsoft.Office.Interop.PowerPoint.PpWindowState.ppWindowMaximized
+				ApplicationManager.Application.ActiveWindow.WindowState = Microsoft.Office.Interop.PowerPoint.PpWindowState.ppWindowMaximized
 			End If
 
 
@@ -298,16 +298,16 @@ Class AU2x6416
 			''----------------------------------------------------------
 			''Tagage des shapes des slides 1 et 5
 			''----------------------------------------------------------
-			My.Component.InitComplete.TagShapes(JALRALOR2.Application.ActivePresentation, 1, False)
+			My.Component.InitComplete.TagShapes(ApplicationManager.Application.ActivePresentation, 1, False)
 			' Slide 5 is tagged as well as slide 1, since Test checks the link target against
 			' slide 5. The FileSave that follows stores these tags in the working file before
 			' the learner starts.
-			My.Component.InitComplete.TagShapes(JALRALOR2.Application.ActivePresentation, 5, False)
+			My.Component.InitComplete.TagShapes(ApplicationManager.Application.ActivePresentation, 5, False)
 
 			''----------------------------------------------------------
 			''Enregistrement du fichier
 			''----------------------------------------------------------
-			JALRALOR2.Application.CommandBars.ExecuteMso("FileSave")
+			ApplicationManager.Application.CommandBars.ExecuteMso("FileSave")
 
 			''------------------------------------------------
 			'' Tache commune : finalisation de la classe
@@ -393,7 +393,7 @@ Class AU2x6416
 
 			End If
 
-			JALRALOR2.Activate(False)
+			ApplicationManager.Activate(False)
 
 
 			'---------------------------------------

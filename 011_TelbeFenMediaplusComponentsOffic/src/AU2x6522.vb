@@ -1,4 +1,4 @@
-Imports Mt = Microsoft.Office.Interop.PowerPoint
+Imports PowerPointInterop = Microsoft.Office.Interop.PowerPoint
 Imports System.Windows.Automation
 
 ''' <summary>
@@ -31,7 +31,7 @@ Friend Class AU2x6522
     ''' and restore the user's settings. If PreInit returns early, this stays Nothing.
     ''' </summary>
     Dim userParameters As Tools.UserParameters
-    Dim presentation As Mt.Presentation = Nothing
+    Dim presentation As PowerPointInterop.Presentation = Nothing
     Dim tabAnimation As AutomationElement = Nothing
     ''' <summary>
     ''' Set in PreTest when the initial view was captured. While True, the animation tab
@@ -152,7 +152,7 @@ Friend Class AU2x6522
             ' ActiveWindow may not refer to it.
             If Not presentation Is Nothing Then
                 ' Affiche la présentation
-                My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Mt.PpWindowState.ppWindowMaximized
+                My.Component.ApplicationManager.Application.ActiveWindow.WindowState = PowerPointInterop.PpWindowState.ppWindowMaximized
             End If
 
             ' Enregistre les paramêtres utilisateur
@@ -191,7 +191,7 @@ Friend Class AU2x6522
             My.Component.InitComplete.CommonTasks(presentation)
             ' Moves to slide 1 in normal view before saving, so the learner starts from the
             ' same view the file was saved in.
-            My.Component.InitComplete.ActiveSlide(Mt.PpViewType.ppViewNormal, 1, True)
+            My.Component.InitComplete.ActiveSlide(PowerPointInterop.PpViewType.ppViewNormal, 1, True)
             ' Saves the prepared state to disk so the working file matches what is on screen.
             My.Component.ApplicationManager.Application.CommandBars.ExecuteMso("FileSave")
             ' Tasks for all units
@@ -316,7 +316,7 @@ Friend Class AU2x6522
     ''' -----------------------------------------------------------------------------
     Public Overrides Function Test(ByRef result As TelbeFen.Mediaplus.Client.Plugin.Interfaces.AssignedUnit.Result) As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
         Dim iCpt As Integer
-        Dim CustomSlideShow As Mt.NamedSlideShow = Nothing
+        Dim CustomSlideShow As PowerPointInterop.NamedSlideShow = Nothing
         Dim Tab2(4) As Object
         Tools.Tracehelp.DebutTrace(Me.GetType().ToString(), "Test")
         result = New TelbeFen.Mediaplus.Client.Plugin.Interfaces.AssignedUnit.Result()
@@ -549,7 +549,7 @@ Friend Class AU2x6522
     ''' <returns>boolean</returns>
     ''' <remarks>boolean</remarks>
     ''' -----------------------------------------------------------------------------
-    Private Function CorrectSlides(ByVal presentation As Mt.Presentation, ByVal vTab() As Object) As Boolean
+    Private Function CorrectSlides(ByVal presentation As PowerPointInterop.Presentation, ByVal vTab() As Object) As Boolean
 
         ' Counts the visited entries whose slide number is 1, 2, 5 or 7. Only a count of
         ' exactly four passes. Example: entries for slides 1, 2, 5, 7 give 4 and pass, while

@@ -9,7 +9,7 @@ Imports TelbeFen.Mediaplus.Client.Plugin.Base.Component
 Imports TelbeFen.Mediaplus.Client.Plugin.Interfaces
 Imports TelbeFen.Common.Exceptions
 Imports System.Windows.Automation
-Imports O14 = Microsoft.Office.Interop.PowerPoint
+Imports PowerPointInterop = Microsoft.Office.Interop.PowerPoint
 Imports Form = System.Windows.Forms
 Imports System.ComponentModel
 
@@ -35,7 +35,7 @@ Friend Class AU2x6523
 
     Private userParameters As Tools.UserParameters
 
-    Private presentation As O14.Presentation = Nothing
+    Private presentation As PowerPointInterop.Presentation = Nothing
 
     ' Gestion de la vue initiale (ruban et volet Animation)
     Private tabAnimation As AutomationElement = Nothing
@@ -158,7 +158,7 @@ Friend Class AU2x6523
             ' Without an opened presentation there may be no ActiveWindow to maximize, so the
             ' window state is set only after a successful open.
             If presentation IsNot Nothing Then
-                My.Component.ApplicationManager.Application.ActiveWindow.WindowState = O14.PpWindowState.ppWindowMaximized
+                My.Component.ApplicationManager.Application.ActiveWindow.WindowState = PowerPointInterop.PpWindowState.ppWindowMaximized
             End If
 
             My.Component.Init.SaveParamPresentation(userParameters)
@@ -194,7 +194,7 @@ Friend Class AU2x6523
 
             My.Component.InitComplete.CommonTasks(presentation)
 
-            My.Component.InitComplete.ActiveSlide(O14.PpViewType.ppViewNormal, 1, True)
+            My.Component.InitComplete.ActiveSlide(PowerPointInterop.PpViewType.ppViewNormal, 1, True)
 
 
             ' Saves the working copy once slide 1 is shown in Normal view, before the learner
@@ -324,7 +324,7 @@ Friend Class AU2x6523
             ' The order of the checks decides which feedback the learner gets. A named show
             ' and "all slides" are rejected first. Only a slide range reaches the
             ' StartingSlide/EndingSlide test, so the range type is the only path to 100.
-            If presentation.SlideShowSettings.RangeType = O14.PpSlideShowRangeType.ppShowNamedSlideShow Then
+            If presentation.SlideShowSettings.RangeType = PowerPointInterop.PpSlideShowRangeType.ppShowNamedSlideShow Then
 
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_C")
@@ -335,7 +335,7 @@ Friend Class AU2x6523
 
             End If
 
-            If presentation.SlideShowSettings.RangeType = O14.PpSlideShowRangeType.ppShowAll Then
+            If presentation.SlideShowSettings.RangeType = PowerPointInterop.PpSlideShowRangeType.ppShowAll Then
 
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_A")

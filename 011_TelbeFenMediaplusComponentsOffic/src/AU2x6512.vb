@@ -4,7 +4,7 @@ Imports MsPowerPoint = Microsoft.Office.Interop.PowerPoint
 Imports Mscore = Microsoft.Office.Core
 Imports AssignedUnit = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit
 Imports Interfaces = TelbeFen.Mediaplus.Client.Plugin.Interfaces
-Imports Top = TelbeFen.Mediaplus.Client.Plugin.Base.Component
+Imports BaseComponent = TelbeFen.Mediaplus.Client.Plugin.Base.Component
 Imports UserParameters = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.AssignedUnits.Tools.UserParameters
 #End Region
 
@@ -131,8 +131,8 @@ Friend Class AU2x6512
 
         ' These are declared outside the Try so the Finally block can clear them on every
         ' path.
-        Dim tplFolder As Top.FileInfos
-        Dim pioFolderInfos As Top.FolderInfos
+        Dim tplFolder As BaseComponent.FileInfos
+        Dim pioFolderInfos As BaseComponent.FolderInfos
 
         Try
 
@@ -148,19 +148,19 @@ Friend Class AU2x6512
                 Return tmpReadyState
             End If
 
-            pioFolderInfos = New Top.FolderInfos()
+            pioFolderInfos = New BaseComponent.FolderInfos()
             pioFolderInfos.SourceFolder = Me.Paths.SourceFilePath
             pioFolderInfos.DestinationFolder = Me.Paths(Me.Resources)
 
             ' The destination name key must match the one used to open the file in Init and to
             ' fetch it in PreTest. Otherwise those steps look for a different file.
-            tplFolder = New Top.FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
+            tplFolder = New BaseComponent.FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
 
             pioFolderInfos.FileInfosList.Add(tplFolder)
 
             ' The exercise file must be copied before Init opens it from the working folder
             ' under the destination name.
-            Top.FileSystem.FileCopy(pioFolderInfos, False)
+            BaseComponent.FileSystem.FileCopy(pioFolderInfos, False)
 
 
 

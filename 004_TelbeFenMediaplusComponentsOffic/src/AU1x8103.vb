@@ -144,8 +144,8 @@ Friend Class AU1x8103
             ' The copy is named from the resource File_DestinationName_1. Later phases reach
             ' the copy through Paths.Item with the same key.
             oFileInfos = New FileInfos( _
-            CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("File_SourceName_1"), _
-            CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("File_DestinationName_1"))
+            My.Component.Resources.AuResources.GetStringValue("File_SourceName_1"), _
+            My.Component.Resources.AuResources.GetStringValue("File_DestinationName_1"))
 
             oFolderInfos.FileInfosList.Add(oFileInfos)
             ' The copy must exist before OpenCurrentDatabase below opens it.
@@ -195,12 +195,12 @@ Friend Class AU1x8103
             'Sélectionne le formulaire
             My.Component.ApplicationManager.Application.DoCmd.SelectObject( _
             AcObjectType.acForm, _
-            CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Var_Form"), True)
+            My.Component.Resources.AuResources.GetStringValue("Var_Form"), True)
             'Ouvre le formulaire
-            My.Component.ApplicationManager.Application.DoCmd.OpenForm(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Var_Form"))
+            My.Component.ApplicationManager.Application.DoCmd.OpenForm(My.Component.Resources.AuResources.GetStringValue("Var_Form"))
 
             'récupére les champs des tables
-            Me.initFieldTable = oCommon.getFields103(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Var_NameInitTable"), Tools.Common.paramField.nameAndSize, True)
+            Me.initFieldTable = oCommon.getFields103(My.Component.Resources.AuResources.GetStringValue("Var_NameInitTable"), Tools.Common.paramField.nameAndSize, True)
 
             'tâches à effectuer à la fin
             oReadyState = My.Component.InitComplete.FinalTasks()
@@ -257,13 +257,13 @@ Friend Class AU1x8103
                 Return oReadyState
             End If
 
-            oReadyState = My.Component.PreTest.IsValidMode(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Var_NameInitTable"), AcObjectType.acTable)
+            oReadyState = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_NameInitTable"), AcObjectType.acTable)
             If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oReadyState
             End If
 
-            oReadyState = My.Component.PreTest.IsValidMode(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Var_NameEndTable"), AcObjectType.acTable)
+            oReadyState = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_NameEndTable"), AcObjectType.acTable)
             If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oReadyState
@@ -311,15 +311,15 @@ Friend Class AU1x8103
                 ' The original table is looked for on every pass, so its presence gives score
                 ' 0 even after the new table was found. Names are compared without regard to
                 ' case.
-                If My.Component.ApplicationManager.Application.CurrentDb.TableDefs.Item(iTestTable).Name.ToLower = CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Var_NameInitTable").ToLower Then
+                If My.Component.ApplicationManager.Application.CurrentDb.TableDefs.Item(iTestTable).Name.ToLower = My.Component.Resources.AuResources.GetStringValue("Var_NameInitTable").ToLower Then
                     result.Score = 0
-                    result.Message = CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Html_Response_SRF")
+                    result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
                     TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
                     Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
 
                 'récuperer l'objet table "EndTable"
-                If My.Component.ApplicationManager.Application.CurrentDb.TableDefs.Item(iTestTable).Name.ToLower = CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Var_NameEndTable").ToLower Then
+                If My.Component.ApplicationManager.Application.CurrentDb.TableDefs.Item(iTestTable).Name.ToLower = My.Component.Resources.AuResources.GetStringValue("Var_NameEndTable").ToLower Then
                     ' The loop goes on after this match, so an original table listed later is
                     ' still detected.
                     oTableDef = My.Component.ApplicationManager.Application.CurrentDb.TableDefs.Item(iTestTable)
@@ -330,17 +330,17 @@ Friend Class AU1x8103
             If oTableDef Is Nothing Then
                 ' Score is not set on this failure or the next two, so it keeps whatever value
                 ' New Result() gave it.
-                result.Message = CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Html_Response_B")
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'Récupérer les champs de la table EndTable
-            endFieldTable = oCommon.getFields103(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Var_NameEndTable"), Tools.Common.paramField.nameAndSize, False)
+            endFieldTable = oCommon.getFields103(My.Component.Resources.AuResources.GetStringValue("Var_NameEndTable"), Tools.Common.paramField.nameAndSize, False)
             ' Structure is checked before the record count, so a table with the wrong fields
             ' gets Html_Response_C even if it also holds records.
             If Not Equals103(Me.initFieldTable, endFieldTable) Then
-                result.Message = CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Html_Response_C")
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -348,7 +348,7 @@ Friend Class AU1x8103
             ' Any record left in the new table fails the exercise. Only an empty table with
             ' matching fields reaches score 100.
             If oTableDef.RecordCount <> 0 Then
-                result.Message = CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Html_Response_D")
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_D")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If

@@ -137,7 +137,7 @@ Friend Class AU1x8106
             folderInfos.DestinationFolder = CType(Paths, Component.Paths).WorkingFolder
 
             'Get Folder Value in Resource File
-            fileInfos = New Client.Plugin.Base.Component.FileInfos(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("File_SourceName_1"), CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            fileInfos = New Client.Plugin.Base.Component.FileInfos(My.Component.Resources.AuResources.GetStringValue("File_SourceName_1"), My.Component.Resources.AuResources.GetStringValue("File_DestinationName_1"))
             ' One source/destination pair read from the resources.
             ' Paths.Item("File_DestinationName_1") later refers to the same copied file.
             folderInfos.FileInfosList.Add(fileInfos)
@@ -189,13 +189,13 @@ Friend Class AU1x8106
             End If
 
             'Sélection de la table
-            My.Component.ApplicationManager.Application.DoCmd.SelectObject(Microsoft.Office.Interop.Access.AcObjectType.acTable, CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Table"), True)
+            My.Component.ApplicationManager.Application.DoCmd.SelectObject(Microsoft.Office.Interop.Access.AcObjectType.acTable, My.Component.Resources.AuResources.GetStringValue("Var_Table"), True)
             'ouverture de la table pour récupérer la grille (DoCmd.OpenTable ne marche pas puisque lors de l'ouverture d'une table, acTextBox = 9 (normalement 3))
-            My.Component.ApplicationManager.Application.DoCmd.OpenTable(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcView.acViewNormal, Microsoft.Office.Interop.Access.AcOpenDataMode.acEdit)
+            My.Component.ApplicationManager.Application.DoCmd.OpenTable(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcView.acViewNormal, Microsoft.Office.Interop.Access.AcOpenDataMode.acEdit)
             'Récupération des champs de la table dans l'ordre initial
-            initFieldTable = commonTool.getFields(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Table"), Tools.Common.paramField.name, True)
+            initFieldTable = commonTool.getFields(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Tools.Common.paramField.name, True)
             'Récupération du nombre d'enregistements
-            countRecord = My.Component.ApplicationManager.Application.CurrentDb.TableDefs(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Table")).RecordCount
+            countRecord = My.Component.ApplicationManager.Application.CurrentDb.TableDefs(My.Component.Resources.AuResources.GetStringValue("Var_Table")).RecordCount
 
 
             myReadyState = My.Component.InitComplete.FinalTasks()
@@ -248,19 +248,19 @@ Friend Class AU1x8106
                 Return myReadyState
             End If
 
-            myReadyState = My.Component.PreTest.isObjectExist(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
+            myReadyState = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
             If (myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return myReadyState
             End If
 
-            myReadyState = My.Component.PreTest.isObjectOpened(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
+            myReadyState = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
             If (myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return myReadyState
             End If
 
-            myReadyState = My.Component.PreTest.isObjectActivated(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
+            myReadyState = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
             If (myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return myReadyState
@@ -272,7 +272,7 @@ Friend Class AU1x8106
                 Return myReadyState
             End If
 
-            myReadyState = My.Component.PreTest.IsValidMode(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
+            myReadyState = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
             If (myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return myReadyState
@@ -280,19 +280,19 @@ Friend Class AU1x8106
 
             ' Test reads Screen.ActiveDatasheet, so the table has to be in Datasheet view before
             ' scoring.
-            myReadyState = My.Component.PreTest.isTableViewOk(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcCurrentView.acCurViewDatasheet)
+            myReadyState = My.Component.PreTest.isTableViewOk(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcCurrentView.acCurViewDatasheet)
             If (myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return myReadyState
             End If
 
-            myReadyState = My.Component.PreTest.FieldTableOK(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Table"), initFieldTable)
+            myReadyState = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("Var_Table"), initFieldTable)
             If (myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return myReadyState
             End If
 
-            myReadyState = My.Component.PreTest.CountRecord(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Table"), countRecord)
+            myReadyState = My.Component.PreTest.CountRecord(My.Component.Resources.AuResources.GetStringValue("Var_Table"), countRecord)
             If (myReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return myReadyState
@@ -334,8 +334,8 @@ Friend Class AU1x8106
             ' Var_Number. A wrong row still returns Ok, with Score left at its default and the
             ' Html_Response_SRF message. A Var_Number that CInt cannot convert ends in the
             ' test_error wrapper.
-            If My.Component.ApplicationManager.Application.Screen.ActiveDatasheet.SelTop <> CInt(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Number")) Then
-                result.Message = CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Html_Response_SRF")
+            If My.Component.ApplicationManager.Application.Screen.ActiveDatasheet.SelTop <> CInt(My.Component.Resources.AuResources.GetStringValue("Var_Number")) Then
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_SRF")
                 Return (New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok))
             End If

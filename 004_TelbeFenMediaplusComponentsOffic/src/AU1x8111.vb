@@ -124,8 +124,8 @@ Friend Class AU1x8111
             folder.SourceFolder = Paths.SourceFilePath
             folder.DestinationFolder = Paths.WorkingFolder
             file = New Client.Plugin.Base.Component.FileInfos(
-                  DirectCast(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("File_SourceName_1"),
-                  DirectCast(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+                  My.Component.Resources.AuResources.GetStringValue("File_SourceName_1"),
+                  My.Component.Resources.AuResources.GetStringValue("File_DestinationName_1"))
             folder.FileInfosList.Add(file)
 
             ' The copy must finish before OpenCurrentDatabase, which opens the copy in the
@@ -171,16 +171,16 @@ Friend Class AU1x8111
 
             ' True selects the table in the navigation pane. OpenTable then opens it in
             ' datasheet view with editing allowed, the state PreTest later checks.
-            My.Component.ApplicationManager.Application.DoCmd.SelectObject(AcObjectType.acTable, DirectCast(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Table"), True)
-            My.Component.ApplicationManager.Application.DoCmd.OpenTable(DirectCast(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Table"), AcView.acViewNormal, AcOpenDataMode.acEdit)
+            My.Component.ApplicationManager.Application.DoCmd.SelectObject(AcObjectType.acTable, My.Component.Resources.AuResources.GetStringValue("Var_Table"), True)
+            My.Component.ApplicationManager.Application.DoCmd.OpenTable(My.Component.Resources.AuResources.GetStringValue("Var_Table"), AcView.acViewNormal, AcOpenDataMode.acEdit)
 
             ' The field list and record count are captured right after the table opens, before
             ' the learner works on it. PreTest passes them to FieldTableOK and CountRecord as
             ' the reference state.
-            initFieldTable = common.getFields(DirectCast(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Table"), common.paramField.name, True)
+            initFieldTable = common.getFields(My.Component.Resources.AuResources.GetStringValue("Var_Table"), common.paramField.name, True)
             ' This reads the saved table definition's count, not the open datasheet's, so it
             ' is taken before any learner edits.
-            countRecord = My.Component.ApplicationManager.Application.CurrentDb.TableDefs(DirectCast(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Table")).RecordCount
+            countRecord = My.Component.ApplicationManager.Application.CurrentDb.TableDefs(My.Component.Resources.AuResources.GetStringValue("Var_Table")).RecordCount
 
             State = My.Component.InitComplete.FinalTasks
             If State.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
@@ -228,21 +228,21 @@ Friend Class AU1x8111
             End If
 
             '' Vérifie si l'objet "Table" existe
-            state = My.Component.PreTest.isObjectExist(DirectCast(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Table"), AcObjectType.acTable)
+            state = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Table"), AcObjectType.acTable)
             If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
             'Vérifie si l'objet "Table" est ouvert 
-            state = My.Component.PreTest.isObjectOpened(DirectCast(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Table"), AcObjectType.acTable)
+            state = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("Var_Table"), AcObjectType.acTable)
             If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
             'Vérifie si objet "Table" activé
-            state = My.Component.PreTest.isObjectActivated(DirectCast(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Table"), AcObjectType.acTable)
+            state = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("Var_Table"), AcObjectType.acTable)
             If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
@@ -256,28 +256,28 @@ Friend Class AU1x8111
             End If
 
             'Vérifie si l'objet "Table" est dans un mode valide
-            state = My.Component.PreTest.IsValidMode(DirectCast(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Table"), AcObjectType.acTable)
+            state = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Table"), AcObjectType.acTable)
             If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
             'Contrôle si vue feuille de données OK 
-            state = My.Component.PreTest.isTableViewOk(DirectCast(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Table"), AcCurrentView.acCurViewDatasheet)
+            state = My.Component.PreTest.isTableViewOk(My.Component.Resources.AuResources.GetStringValue("Var_Table"), AcCurrentView.acCurViewDatasheet)
             If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
             'Contrôle si field table ok 
-            state = My.Component.PreTest.FieldTableOK(DirectCast(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Table"), initFieldTable)
+            state = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("Var_Table"), initFieldTable)
             If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
             'Contrôle si record table ok
-            state = My.Component.PreTest.CountRecord(DirectCast(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Table"), countRecord)
+            state = My.Component.PreTest.CountRecord(My.Component.Resources.AuResources.GetStringValue("Var_Table"), countRecord)
             If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
@@ -343,14 +343,14 @@ Friend Class AU1x8111
             ' This must match the text of the datasheet's OrderBy property character for
             ' character. With table T and date field D it is "[T].[D] DESC". Both the
             ' table-qualified brackets and the DESC suffix take part in the comparisons below.
-            OrderByField = "[" + DirectCast(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Table") + "].[" + DirectCast(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_FieldDate") + _
+            OrderByField = "[" + My.Component.Resources.AuResources.GetStringValue("Var_Table") + "].[" + My.Component.Resources.AuResources.GetStringValue("Var_FieldDate") + _
                            "] DESC"
 
             ' The hidden-column check runs first, so a hidden date column gets Html_Response_A
             ' even when the sort is right. Only the control named after Var_FieldDate is
             ' checked; other hidden columns are not seen here.
-            If DirectCast(CType(My.Component.ApplicationManager.Application.Screen.ActiveDatasheet, Microsoft.Office.Interop.Access._Form3).Controls(DirectCast(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_FieldDate")), Microsoft.Office.Interop.Access._Textbox).ColumnHidden Then
-                result.Message = DirectCast(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Html_Response_A")
+            If DirectCast(CType(My.Component.ApplicationManager.Application.Screen.ActiveDatasheet, Microsoft.Office.Interop.Access._Form3).Controls(My.Component.Resources.AuResources.GetStringValue("Var_FieldDate")), Microsoft.Office.Interop.Access._Textbox).ColumnHidden Then
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
                 ' A wrong answer still returns OkState and only sets a message. Score keeps
                 ' the value a new Result has, and only the full success path sets it to 100.
@@ -359,7 +359,7 @@ Friend Class AU1x8111
             ' A sort string that lacks the expected text entirely gets Html_Response_SRF. With
             ' table T and date field D, a sort of "[T].[X]" lands here.
             If CType(My.Component.ApplicationManager.Application.Screen.ActiveDatasheet, Microsoft.Office.Interop.Access._Form3).OrderBy.IndexOf(OrderByField) = -1 Then
-                result.Message = DirectCast(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Html_Response_SRF")
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -368,7 +368,7 @@ Friend Class AU1x8111
             ' mismatch means extra sort keys or extra text. For example, "[T].[D] DESC,
             ' [T].[X]" passes the IndexOf check but fails this one and gets Html_Response_C.
             If CType(My.Component.ApplicationManager.Application.Screen.ActiveDatasheet, Microsoft.Office.Interop.Access._Form3).OrderBy <> OrderByField Then
-                result.Message = DirectCast(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Html_Response_C")
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -462,7 +462,7 @@ Friend Class AU1x8111
 
         TraceHelp.DebutTrace(Me.GetType.ToString, "DateEmpty")
         Try
-            rs = My.Component.ApplicationManager.Application.CurrentDb.OpenRecordset(DirectCast(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Table"),
+            rs = My.Component.ApplicationManager.Application.CurrentDb.OpenRecordset(My.Component.Resources.AuResources.GetStringValue("Var_Table"),
                                                                                           Microsoft.Office.Interop.Access.Dao.RecordsetTypeEnum.dbOpenTable)
 
             rs.MoveFirst()
@@ -480,8 +480,8 @@ Friend Class AU1x8111
             Next
 
             If Empty Then
-                messageParameter.Message = DirectCast(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("General_Message_D")
-                messageParameter.Title = DirectCast(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("MessageBox_Title_Warning")
+                messageParameter.Message = My.Component.Resources.AuResources.GetStringValue("General_Message_D")
+                messageParameter.Title = My.Component.Resources.AuResources.GetStringValue("MessageBox_Title_Warning")
                 messageParameter.Buttons = MessageBoxButtons.OK
                 messageParameter.Icon = MessageBoxIcon.Warning
                 TraceHelp.FinTrace(Me.GetType.ToString, "DateEmpty", "ShowDialogAndStartAgain")

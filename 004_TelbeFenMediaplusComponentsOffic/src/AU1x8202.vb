@@ -190,7 +190,7 @@ Friend Class AU1x8202
             CopyFiles.SourceFolder = Paths.SourceFilePath
             CopyFiles.DestinationFolder = Paths.WorkingFolder
 
-            objFileInfos = New Base.Component.FileInfos(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("File_SourceName_1"), CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            objFileInfos = New Base.Component.FileInfos(My.Component.Resources.AuResources.GetStringValue("File_SourceName_1"), My.Component.Resources.AuResources.GetStringValue("File_DestinationName_1"))
             CopyFiles.FileInfosList.Add(objFileInfos)
             Base.Component.FileSystem.FileCopy(CopyFiles, False)
 
@@ -255,8 +255,8 @@ Friend Class AU1x8202
             ' The table is selected and then opened in datasheet view for editing. The checks
             ' in PreTest that the table is opened and active rely on this, unless the learner
             ' closes it.
-            My.Component.ApplicationManager.Application.DoCmd.SelectObject(Microsoft.Office.Interop.Access.AcObjectType.acTable, CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("var_tableCommandes_Name"), True)
-            My.Component.ApplicationManager.Application.DoCmd.OpenTable(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("var_tableCommandes_Name"), Microsoft.Office.Interop.Access.AcView.acViewNormal, Microsoft.Office.Interop.Access.AcOpenDataMode.acEdit)
+            My.Component.ApplicationManager.Application.DoCmd.SelectObject(Microsoft.Office.Interop.Access.AcObjectType.acTable, My.Component.Resources.AuResources.GetStringValue("var_tableCommandes_Name"), True)
+            My.Component.ApplicationManager.Application.DoCmd.OpenTable(My.Component.Resources.AuResources.GetStringValue("var_tableCommandes_Name"), Microsoft.Office.Interop.Access.AcView.acViewNormal, Microsoft.Office.Interop.Access.AcOpenDataMode.acEdit)
 
             ' Méthodes centralisées
             ret = My.Component.InitComplete.FinalTasks()
@@ -328,21 +328,21 @@ Friend Class AU1x8202
             End If
 
             ' Vérifie si l'objet existe
-            ret = My.Component.PreTest.isObjectExist(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("var_tableCommandes_Name"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
+            ret = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("var_tableCommandes_Name"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
             If ret.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ret
             End If
 
             ' Vérifie si l'objet est ouvert
-            ret = My.Component.PreTest.isObjectOpened(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("var_tableCommandes_Name"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
+            ret = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("var_tableCommandes_Name"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
             If ret.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ret
             End If
 
             ' Vérifie si l'objet est activé
-            ret = My.Component.PreTest.isObjectActivated(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("var_tableCommandes_Name"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
+            ret = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("var_tableCommandes_Name"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
             If ret.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ret
@@ -356,7 +356,7 @@ Friend Class AU1x8202
             End If
 
             ' Vérifie si le mode est ok
-            ret = My.Component.PreTest.IsValidMode(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("var_tableCommandes_Name"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
+            ret = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("var_tableCommandes_Name"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
             If ret.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ret
@@ -417,13 +417,13 @@ Friend Class AU1x8202
             ' If no table has this name, TableDefs.Item raises an error, and it comes back as
             ' AU1x8202_test_error. PreTest checks that the table exists so that the normal
             ' path does not reach this.
-            objTableDef = My.Component.ApplicationManager.Application.CurrentDb.TableDefs.Item(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("var_tableCommandes_Name"))
+            objTableDef = My.Component.ApplicationManager.Application.CurrentDb.TableDefs.Item(My.Component.Resources.AuResources.GetStringValue("var_tableCommandes_Name"))
 
             ' The table must have exactly three fields. Any other count stops the check here
             ' with the SRF message, before any field names are read. The score is never set on
             ' this or any other failing branch.
             If objTableDef.Fields.Count <> 3 Then
-                result.Message = CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Html_Response_SRF")
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
                 ' A wrong answer still returns Ok. The learner's mistake is reported only
                 ' through result.Message, and Ok means the check itself ran to the end.
@@ -433,16 +433,16 @@ Friend Class AU1x8202
             ' Names are compared after ToLower, so "NumCom" and "numcom" both match. If
             ' several fields match the same name, the last one wins.
             For Ind As Integer = 0 To objTableDef.Fields.Count - 1
-                If objTableDef.Fields.Item(Ind).Name.ToLower = CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("var_FieldRegle_Name").ToLower Then
+                If objTableDef.Fields.Item(Ind).Name.ToLower = My.Component.Resources.AuResources.GetStringValue("var_FieldRegle_Name").ToLower Then
                     blnIsOk = True
                     ' The type is read only when the paid field is found. It is checked only
                     ' after blnIsOk is True, so its default value never decides the result.
                     myField = objTableDef.Fields.Item(Ind).Type
                 End If
-                If objTableDef.Fields.Item(Ind).Name.ToLower = CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("var_FieldNumCom_Name").ToLower Then
+                If objTableDef.Fields.Item(Ind).Name.ToLower = My.Component.Resources.AuResources.GetStringValue("var_FieldNumCom_Name").ToLower Then
                     lngPositionNumCom = Ind
                 End If
-                If objTableDef.Fields.Item(Ind).Name.ToLower = CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("var_FieldDateCom_Name").ToLower Then
+                If objTableDef.Fields.Item(Ind).Name.ToLower = My.Component.Resources.AuResources.GetStringValue("var_FieldDateCom_Name").ToLower Then
                     lngPositionDateCom = Ind
                 End If
             Next
@@ -451,13 +451,13 @@ Friend Class AU1x8202
             ' not Yes/No (C), then a named field missing (E), then wrong field order (D). Only
             ' the first failing check's message is shown.
             If blnIsOk = False Then
-                result.Message = CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Html_Response_B")
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
                 Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             If myField <> Microsoft.Office.Interop.Access.Dao.DataTypeEnum.dbBoolean Then
-                result.Message = CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Html_Response_C")
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
                 Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -466,7 +466,7 @@ Friend Class AU1x8202
             ' must come before the position test, or a missing field would be reported as a
             ' wrong order.
             If lngPositionNumCom = -1 Or lngPositionDateCom = -1 Then
-                result.Message = CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Html_Response_E")
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_E")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_E")
                 Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -476,7 +476,7 @@ Friend Class AU1x8202
             ' 2. For example, the order [NumCom, DateCom, paid] passes, while [DateCom,
             ' NumCom, paid] gives message D.
             If lngPositionNumCom <> 0 Or lngPositionDateCom <> 1 Then
-                result.Message = CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Html_Response_D")
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_D")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
                 Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If

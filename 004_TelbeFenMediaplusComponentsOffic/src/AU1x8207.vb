@@ -113,7 +113,7 @@ Friend Class AU1x8207
             Dim ListBD As New Base.Component.FolderInfos With {.SourceFolder = Paths.SourceFilePath, .DestinationFolder = Paths.WorkingFolder}
             ' Source and destination names come from resources. The destination key must match
             ' the one used in the Paths.Item lookups in Init, PreTest and TestComplete.
-            BD_OriginalDatabase = New Base.Component.FileInfos(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("File_SourceName_1"), CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("File_DestinationName_1"))
+            BD_OriginalDatabase = New Base.Component.FileInfos(My.Component.Resources.AuResources.GetStringValue("File_SourceName_1"), My.Component.Resources.AuResources.GetStringValue("File_DestinationName_1"))
             ListBD.FileInfosList.Add(BD_OriginalDatabase)
             Base.Component.FileSystem.FileCopy(ListBD, False)
 
@@ -158,14 +158,14 @@ Friend Class AU1x8207
 
 
             ' Ouverture de la table articles
-            CType(My.Component.ApplicationManager.Application, accessApp._Application).DoCmd.SelectObject(accessApp.AcObjectType.acTable, CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("var_tableArticles_Name"), True)
+            CType(My.Component.ApplicationManager.Application, accessApp._Application).DoCmd.SelectObject(accessApp.AcObjectType.acTable, My.Component.Resources.AuResources.GetStringValue("var_tableArticles_Name"), True)
 
             ' Récupération des champs de la table articles
-            InitFieldTable = common.getFields(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("var_tableArticles_Name"), Tools.Common.paramField.name, True)
+            InitFieldTable = common.getFields(My.Component.Resources.AuResources.GetStringValue("var_tableArticles_Name"), Tools.Common.paramField.name, True)
 
             ' Design view with edit mode is where the learner sets the primary key. PreTest
             ' checks that this object is still open and active.
-            CType(My.Component.ApplicationManager.Application, accessApp._Application).DoCmd.OpenTable(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("var_tableArticles_Name"), accessApp.AcView.acViewDesign, accessApp.AcOpenDataMode.acEdit)
+            CType(My.Component.ApplicationManager.Application, accessApp._Application).DoCmd.OpenTable(My.Component.Resources.AuResources.GetStringValue("var_tableArticles_Name"), accessApp.AcView.acViewDesign, accessApp.AcOpenDataMode.acEdit)
 
             CommonReadyState = My.Component.InitComplete.FinalTasks()
             If CommonReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
@@ -211,19 +211,19 @@ Friend Class AU1x8207
                 Return razRegistryReadyState
             End If
 
-            razRegistryReadyState = My.Component.PreTest.isObjectExist(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("var_tableArticles_Name"), accessApp.AcObjectType.acTable)
+            razRegistryReadyState = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("var_tableArticles_Name"), accessApp.AcObjectType.acTable)
             If razRegistryReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return razRegistryReadyState
             End If
 
-            razRegistryReadyState = My.Component.PreTest.isObjectOpened(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("var_tableArticles_Name"), accessApp.AcObjectType.acTable)
+            razRegistryReadyState = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("var_tableArticles_Name"), accessApp.AcObjectType.acTable)
             If razRegistryReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return razRegistryReadyState
             End If
 
-            razRegistryReadyState = My.Component.PreTest.isObjectActivated(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("var_tableArticles_Name"), accessApp.AcObjectType.acTable)
+            razRegistryReadyState = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("var_tableArticles_Name"), accessApp.AcObjectType.acTable)
             If razRegistryReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return razRegistryReadyState
@@ -236,7 +236,7 @@ Friend Class AU1x8207
                 Return razRegistryReadyState
             End If
 
-            razRegistryReadyState = My.Component.PreTest.IsValidMode(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("var_tableArticles_Name"), accessApp.AcObjectType.acTable)
+            razRegistryReadyState = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("var_tableArticles_Name"), accessApp.AcObjectType.acTable)
             If razRegistryReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return razRegistryReadyState
@@ -244,7 +244,7 @@ Friend Class AU1x8207
 
             ' A field list different from the one captured in InitComplete stops the test
             ' before scoring.
-            razRegistryReadyState = My.Component.PreTest.FieldTableOK(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("var_tableArticles_Name"), InitFieldTable)
+            razRegistryReadyState = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("var_tableArticles_Name"), InitFieldTable)
             If razRegistryReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return razRegistryReadyState
@@ -285,7 +285,7 @@ Friend Class AU1x8207
         Try
             ' Reads the definition as saved in the current database. Item throws if the table
             ' is missing, and that surfaces as the test_error code.
-            thisTableDef = CType(My.Component.ApplicationManager.Application, accessApp._Application).CurrentDb.TableDefs.Item(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("var_tableArticles_Name"))
+            thisTableDef = CType(My.Component.ApplicationManager.Application, accessApp._Application).CurrentDb.TableDefs.Item(My.Component.Resources.AuResources.GetStringValue("var_tableArticles_Name"))
             ' DAO Indexes is a COM collection. Copying it into a List allows the FindAll and
             ' Exists predicates below.
             For Each itemIndex As Microsoft.Office.Interop.Access.Dao.Index In thisTableDef.Indexes
@@ -297,7 +297,7 @@ Friend Class AU1x8207
             ' state is still Ok because a wrong answer is a normal result, not an error. Score
             ' is not set on any wrong-answer path, so only the success path assigns 100.
             If itemIndexesPrimaryFound.Count <> 1 Then
-                result.Message = CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Html_Response_SRF")
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -306,7 +306,7 @@ Friend Class AU1x8207
             ' same primary key. Or evaluates both predicates. A key missing either field gets
             ' the SRF message, even if it also has extra fields.
             If Not itemIndexesPrimaryFound.Exists(AddressOf findCodeCatInIndex) Or Not itemIndexesPrimaryFound.Exists(AddressOf findCodeArtInIndex) Then
-                result.Message = CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Html_Response_SRF")
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -318,7 +318,7 @@ Friend Class AU1x8207
                 ' fields. For example, (CodeCat, CodeArt) passes, (CodeCat, CodeArt, X) ends
                 ' here, and (CodeArt) was already rejected above. Together with the checks
                 ' above, this enforces a key of exactly those two fields.
-                result.Message = CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Html_Response_B")
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -355,7 +355,7 @@ Friend Class AU1x8207
         For Each indexField As Microsoft.Office.Interop.Access.Dao.Field In indexFields
             ' The comparison ignores case, so a field renamed only in case still matches. The
             ' resource name is read again for every field of the index.
-            If indexField.Name.ToLower.ToString = CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("var_FieldCodeCat_Name").ToLower Then
+            If indexField.Name.ToLower.ToString = My.Component.Resources.AuResources.GetStringValue("var_FieldCodeCat_Name").ToLower Then
                 Return True
             End If
         Next
@@ -368,7 +368,7 @@ Friend Class AU1x8207
         Dim indexFields As Microsoft.Office.Interop.Access.Dao.IndexFields = CType(index.Fields, Microsoft.Office.Interop.Access.Dao.IndexFields)
 
         For Each indexField As Microsoft.Office.Interop.Access.Dao.Field In indexFields
-            If indexField.Name.ToLower.ToString = CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("var_FieldCodeArt_Name").ToLower Then
+            If indexField.Name.ToLower.ToString = My.Component.Resources.AuResources.GetStringValue("var_FieldCodeArt_Name").ToLower Then
                 Return True
             End If
         Next

@@ -159,7 +159,7 @@ Friend Class AU1x8401
             ' The key File_DestinationName_1 names the copied file here and is reused to open
             ' it, to check that it is open in PreTest, and to close it in TestComplete.
             ' Renaming it in one place breaks the others.
-            Soc64File = New FileInfos(DirectCast(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_SourceName_1"), DirectCast(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            Soc64File = New FileInfos(My.Component.Resources.AuResources.GetStringValue("File_SourceName_1"), My.Component.Resources.AuResources.GetStringValue("File_DestinationName_1"))
             soc64It.FileInfosList.Add(Soc64File)
             ' The file is copied before OpenCurrentDatabase, which opens the file named by the
             ' destination key.
@@ -210,11 +210,11 @@ Friend Class AU1x8401
             End If
 
             'MSAcc - Ouvrir le formulaire vierge en mode création
-            My.Component.ApplicationManager.Application.DoCmd.SelectObject(AcObjectType.acForm, DirectCast(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_Form"), True)
-            My.Component.ApplicationManager.Application.DoCmd.OpenForm(DirectCast(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_Form"), AcFormView.acDesign)
+            My.Component.ApplicationManager.Application.DoCmd.SelectObject(AcObjectType.acForm, My.Component.Resources.AuResources.GetStringValue("Var_Form"), True)
+            My.Component.ApplicationManager.Application.DoCmd.OpenForm(My.Component.Resources.AuResources.GetStringValue("Var_Form"), AcFormView.acDesign)
 
             ''RECUP OBJET FORM
-            initFieldTable = commonTools.getFields(DirectCast(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_Table"), Tools.Common.paramField.name, True)
+            initFieldTable = commonTools.getFields(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Tools.Common.paramField.name, True)
 
             'Execute task common to all assigned units
             oReadyState = My.Component.InitComplete.FinalTasks()
@@ -273,28 +273,28 @@ Friend Class AU1x8401
             End If
 
             ' test Table
-            oReadyState = My.Component.PreTest.isObjectExist(DirectCast(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_Table"), AcObjectType.acTable)
+            oReadyState = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Table"), AcObjectType.acTable)
             If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oReadyState
             End If
 
             ' test Form
-            oReadyState = My.Component.PreTest.isObjectExist(DirectCast(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_Form"), AcObjectType.acForm)
+            oReadyState = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Form"), AcObjectType.acForm)
             If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oReadyState
             End If
 
             'test, si la Form est ouverte
-            oReadyState = My.Component.PreTest.isObjectOpened(DirectCast(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_Form"), AcObjectType.acForm)
+            oReadyState = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("Var_Form"), AcObjectType.acForm)
             If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oReadyState
             End If
 
             'test, si la Form est activée
-            oReadyState = My.Component.PreTest.isObjectActivated(DirectCast(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_Form"), AcObjectType.acForm)
+            oReadyState = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("Var_Form"), AcObjectType.acForm)
 
             If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
@@ -309,28 +309,28 @@ Friend Class AU1x8401
             End If
 
             'TEST DU MODE Formulaire
-            oReadyState = My.Component.PreTest.IsValidMode(DirectCast(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_Form"), AcObjectType.acForm)
+            oReadyState = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Form"), AcObjectType.acForm)
             If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oReadyState
             End If
 
             'TEST DU MODE Table
-            oReadyState = My.Component.PreTest.IsValidMode(DirectCast(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_Table"), AcObjectType.acTable)
+            oReadyState = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Table"), AcObjectType.acTable)
             If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oReadyState
             End If
 
             'Test de l'existence de la source
-            oReadyState = My.Component.PreTest.SourceFormOK(DirectCast(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_Form"), DirectCast(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_Table"))
+            oReadyState = My.Component.PreTest.SourceFormOK(My.Component.Resources.AuResources.GetStringValue("Var_Form"), My.Component.Resources.AuResources.GetStringValue("Var_Table"))
             If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oReadyState
             End If
 
             'Test de l'état source
-            oReadyState = My.Component.PreTest.FieldTableOK(DirectCast(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_Table"), initFieldTable)
+            oReadyState = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("Var_Table"), initFieldTable)
             If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oReadyState
@@ -376,20 +376,20 @@ Friend Class AU1x8401
         Try
 
             'find the 'form' Object
-            oAppmanager = My.Component.ApplicationManager.Application.Forms.Item(DirectCast(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_Form"))
+            oAppmanager = My.Component.ApplicationManager.Application.Forms.Item(My.Component.Resources.AuResources.GetStringValue("Var_Form"))
 
             'Verify if text box control exist
-            If Not (formHelper.FindControlNameType(oAppmanager, DirectCast(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_FieldName"), AcControlType.acTextBox)) Then
+            If Not (formHelper.FindControlNameType(oAppmanager, My.Component.Resources.AuResources.GetStringValue("Var_FieldName"), AcControlType.acTextBox)) Then
                 ' A wrong answer still returns Ok. ReadyState reports whether the run worked,
                 ' while the grade goes in result. Score is not set on this path or the next,
                 ' so it keeps whatever a new Result holds.
-                result.Message = DirectCast(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_SRF")
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
                 ' test controlSource property
-            ElseIf CType(CType(oAppmanager, Microsoft.Office.Interop.Access._Form3).Controls(DirectCast(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_FieldName")), Microsoft.Office.Interop.Access._Textbox).ControlSource.ToLower <> DirectCast(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_FieldName").ToLower Then
-                result.Message = DirectCast(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_B")
+            ElseIf CType(CType(oAppmanager, Microsoft.Office.Interop.Access._Form3).Controls(My.Component.Resources.AuResources.GetStringValue("Var_FieldName")), Microsoft.Office.Interop.Access._Textbox).ControlSource.ToLower <> My.Component.Resources.AuResources.GetStringValue("Var_FieldName").ToLower Then
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             Else

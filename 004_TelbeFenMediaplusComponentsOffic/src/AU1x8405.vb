@@ -119,7 +119,7 @@ Friend Class AU1x8405
             Dim folders As New Client.Plugin.Base.Component.FolderInfos
             folders.SourceFolder = Paths.SourceFilePath
             folders.DestinationFolder = Paths.WorkingFolder
-            files = New Client.Plugin.Base.Component.FileInfos(CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_SourceName_1"), CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            files = New Client.Plugin.Base.Component.FileInfos(My.Component.Resources.AuResources.GetStringValue("File_SourceName_1"), My.Component.Resources.AuResources.GetStringValue("File_DestinationName_1"))
             folders.FileInfosList.Add(files)
             Client.Plugin.Base.Component.FileSystem.FileCopy(folders, False)
 
@@ -163,14 +163,14 @@ Friend Class AU1x8405
                 Return retour
             End If
             '-- Enrigeste l'état de la base de référence pour que les possibles changements soient bien pris en comptes dans l'état --------------------------
-            My.Component.ApplicationManager.Application.DoCmd.SelectObject(msaccess.AcObjectType.acReport, CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_Report"), True)
+            My.Component.ApplicationManager.Application.DoCmd.SelectObject(msaccess.AcObjectType.acReport, My.Component.Resources.AuResources.GetStringValue("Var_Report"), True)
             ' The report is opened in design view at setup so that the trainee starts working
             ' on the report that PreTest and Test inspect.
-            My.Component.ApplicationManager.Application.DoCmd.OpenReport(CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_Report"), msaccess.AcView.acViewDesign)
+            My.Component.ApplicationManager.Application.DoCmd.OpenReport(My.Component.Resources.AuResources.GetStringValue("Var_Report"), msaccess.AcView.acViewDesign)
 
             ' This snapshots the field names of Var_Table before the trainee works. PreTest's
             ' FieldTableOK compares against it, so it must run before any change to the table.
-            initFieldTable = common.getFields(CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_Table"), Tools.Common.paramField.name, True)
+            initFieldTable = common.getFields(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Tools.Common.paramField.name, True)
 
             ' tâches communes
             retour = My.Component.InitComplete.FinalTasks()
@@ -221,25 +221,25 @@ Friend Class AU1x8405
             End If
 
             '---- Vérifie si les objets requis sont dans la base -------------------------------
-            retour = My.Component.PreTest.isObjectExist(CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_Table"), msaccess.AcObjectType.acTable)
+            retour = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Table"), msaccess.AcObjectType.acTable)
             If retour.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return retour
             End If
 
-            retour = My.Component.PreTest.isObjectExist(CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_Report"), msaccess.AcObjectType.acReport)
+            retour = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Report"), msaccess.AcObjectType.acReport)
             If retour.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return retour
             End If
             ' The report must be open and active, because Test reads it through the Reports
             ' collection.
-            retour = My.Component.PreTest.isObjectOpened(CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_Report"), msaccess.AcObjectType.acReport)
+            retour = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("Var_Report"), msaccess.AcObjectType.acReport)
             If retour.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return retour
             End If
-            retour = My.Component.PreTest.isObjectActivated(CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_Report"), msaccess.AcObjectType.acReport)
+            retour = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("Var_Report"), msaccess.AcObjectType.acReport)
             If retour.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return retour
@@ -254,31 +254,31 @@ Friend Class AU1x8405
 
 
             '--- Vérifie The Data Mode Etat Update/browse/none
-            retour = My.Component.PreTest.IsValidMode(CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_Table"), msaccess.AcObjectType.acTable)
+            retour = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Table"), msaccess.AcObjectType.acTable)
             If retour.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return retour
             End If
-            retour = My.Component.PreTest.IsValidMode(CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_Report"), msaccess.AcObjectType.acReport)
+            retour = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Report"), msaccess.AcObjectType.acReport)
             If retour.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return retour
             End If
 
             ' Vérifie si le rapport est conforme
-            retour = My.Component.PreTest.SourceReportOK(CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_Report"), CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_Table"))
+            retour = My.Component.PreTest.SourceReportOK(My.Component.Resources.AuResources.GetStringValue("Var_Report"), My.Component.Resources.AuResources.GetStringValue("Var_Table"))
             If retour.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return retour
             End If
             ' vérification du nombre de session
-            retour = My.Component.PreTest.countSectionsReportOK(CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_Report"), 7)
+            retour = My.Component.PreTest.countSectionsReportOK(My.Component.Resources.AuResources.GetStringValue("Var_Report"), 7)
             If retour.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return retour
             End If
             ' --- Vérifie si le modèle a été remplacé ------------------------------------------------
-            retour = My.Component.PreTest.isSectionReportExist(CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_Report"), msaccess.AcSection.acFooter)
+            retour = My.Component.PreTest.isSectionReportExist(My.Component.Resources.AuResources.GetStringValue("Var_Report"), msaccess.AcSection.acFooter)
             If retour.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return retour
@@ -286,7 +286,7 @@ Friend Class AU1x8405
 
 
             ' vérification du nombre de champs
-            retour = My.Component.PreTest.FieldTableOK(CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_Table"), initFieldTable)
+            retour = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("Var_Table"), initFieldTable)
             If retour.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return retour
@@ -333,14 +333,14 @@ Friend Class AU1x8405
         Try
             ' ... La récupèration des objets actifs (provenant d'Access) est nécéssaire  pour ......
 ' ... des problemes avec l'objet Instancié Report proveniant de FOrms (protégé) et pas de Report
-            rpt = My.Component.ApplicationManager.Application.Reports(CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_Report"))
+            rpt = My.Component.ApplicationManager.Application.Reports(My.Component.Resources.AuResources.GetStringValue("Var_Report"))
 
             ' ... Faire une boucle sur tous les contrôles de l'en-tête
             For imp As Integer = 0 To rpt.Section(msaccess.AcSection.acHeader).Controls.Count - 1
                 If common.getControlType(rpt.Section(msaccess.AcSection.acHeader).Controls(imp)) = msaccess.AcControlType.acLabel Then
                     ' Both sides are lowered, so the caption match ignores case but must
                     ' otherwise be exact: no trimming, and extra spaces make it fail.
-                    If CType(rpt.Section(msaccess.AcSection.acHeader).Controls(imp), msaccess.Label).Caption.ToLower = CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_Text").ToLower Then
+                    If CType(rpt.Section(msaccess.AcSection.acHeader).Controls(imp), msaccess.Label).Caption.ToLower = My.Component.Resources.AuResources.GetStringValue("Var_Text").ToLower Then
                         labelFound = True
                     End If
 
@@ -355,12 +355,12 @@ Friend Class AU1x8405
 
 ' ... si une zone de texte est trouvée on ne teste pas l'objet label
             If textBoxFound Then
-                result.Message = CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_B")
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
                 Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             If Not labelFound Then
-                result.Message = CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_SRF")
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_SRF")
                 Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If

@@ -145,7 +145,7 @@ Class AU1x8503
             ' The source and destination file names come from the resources. The destination
             ' key is the same one later used with Me.Paths to open and close the copied
             ' database.
-            fileInfoString = New Client.Plugin.Base.Component.FileInfos(CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_SourceName_1"), CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            fileInfoString = New Client.Plugin.Base.Component.FileInfos(My.Component.Resources.AuResources.GetStringValue("File_SourceName_1"), My.Component.Resources.AuResources.GetStringValue("File_DestinationName_1"))
             folderPaths.FileInfosList.Add(fileInfoString)
             ' The copy goes into the working folder that PreInit emptied. The database opened
             ' next is this copy, not the source file.
@@ -199,13 +199,13 @@ Class AU1x8503
             End If
 
             'select the requested report
-            My.Component.ApplicationManager.Application.DoCmd.SelectObject(Microsoft.Office.Interop.Access.AcObjectType.acReport, CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_ReportClientsDep_Name"), True)
+            My.Component.ApplicationManager.Application.DoCmd.SelectObject(Microsoft.Office.Interop.Access.AcObjectType.acReport, My.Component.Resources.AuResources.GetStringValue("var_ReportClientsDep_Name"), True)
 
             'get fields from the table clients
-            initFieldTable = commonTools.getFields(CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_tableClients_Name"), Tools.Common.paramField.name, True)
+            initFieldTable = commonTools.getFields(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), Tools.Common.paramField.name, True)
 
             'open the report in design mode
-            My.Component.ApplicationManager.Application.DoCmd.OpenReport(CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_ReportClientsDep_Name"), Microsoft.Office.Interop.Access.AcView.acViewDesign)
+            My.Component.ApplicationManager.Application.DoCmd.OpenReport(My.Component.Resources.AuResources.GetStringValue("var_ReportClientsDep_Name"), Microsoft.Office.Interop.Access.AcView.acViewDesign)
             ' If the Group, Sort and Total pane is already toggled on, ExecuteMso flips it
             ' off. The learner therefore starts with the pane closed whatever state Access
             ' remembered. GetPressedMso returns a Boolean, so it is compared through its
@@ -274,7 +274,7 @@ Class AU1x8503
             End If
 
             'check if the table Clients exist
-            ReadyStateVar = My.Component.PreTest.isObjectExist(CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_tableClients_Name"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
+            ReadyStateVar = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
             If ReadyStateVar.ReadyState <> 1 Then
                 'Logs
                 TelbeFen.Mediaplus.Components.Office.V2016.Access.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
@@ -282,7 +282,7 @@ Class AU1x8503
             End If
 
             'verify the existence of the report
-            ReadyStateVar = My.Component.PreTest.isObjectExist(CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_ReportClientsDep_Name"), Microsoft.Office.Interop.Access.AcObjectType.acReport)
+            ReadyStateVar = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("var_ReportClientsDep_Name"), Microsoft.Office.Interop.Access.AcObjectType.acReport)
             If ReadyStateVar.ReadyState <> 1 Then
                 'Logs
                 TelbeFen.Mediaplus.Components.Office.V2016.Access.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
@@ -290,7 +290,7 @@ Class AU1x8503
             End If
 
             ' is the report window open or not
-            ReadyStateVar = My.Component.PreTest.isObjectOpened(CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_ReportClientsDep_Name"), Microsoft.Office.Interop.Access.AcObjectType.acReport)
+            ReadyStateVar = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("var_ReportClientsDep_Name"), Microsoft.Office.Interop.Access.AcObjectType.acReport)
             If ReadyStateVar.ReadyState <> 1 Then
                 'Logs
                 TelbeFen.Mediaplus.Components.Office.V2016.Access.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
@@ -298,7 +298,7 @@ Class AU1x8503
             End If
 
             'verify the activation of the report
-            ReadyStateVar = My.Component.PreTest.isObjectActivated(CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_ReportClientsDep_Name"), Microsoft.Office.Interop.Access.AcObjectType.acReport)
+            ReadyStateVar = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("var_ReportClientsDep_Name"), Microsoft.Office.Interop.Access.AcObjectType.acReport)
             If ReadyStateVar.ReadyState <> 1 Then
                 'Logs
                 TelbeFen.Mediaplus.Components.Office.V2016.Access.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
@@ -314,7 +314,7 @@ Class AU1x8503
             End If
 
             ' check the mode of the table Clients
-            ReadyStateVar = My.Component.PreTest.IsValidMode(CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_tableClients_Name"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
+            ReadyStateVar = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
             If ReadyStateVar.ReadyState <> 1 Then
                 'Logs
                 TelbeFen.Mediaplus.Components.Office.V2016.Access.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
@@ -322,7 +322,7 @@ Class AU1x8503
             End If
 
             'test the mode of the report
-            ReadyStateVar = My.Component.PreTest.IsValidMode(CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_ReportClientsDep_Name"), Microsoft.Office.Interop.Access.AcObjectType.acReport)
+            ReadyStateVar = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("var_ReportClientsDep_Name"), Microsoft.Office.Interop.Access.AcObjectType.acReport)
             If ReadyStateVar.ReadyState <> 1 Then
                 'Logs
                 TelbeFen.Mediaplus.Components.Office.V2016.Access.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
@@ -330,7 +330,7 @@ Class AU1x8503
             End If
 
             'test the field value in the table
-            ReadyStateVar = My.Component.PreTest.FieldTableOK(CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_tableClients_Name"), initFieldTable)
+            ReadyStateVar = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), initFieldTable)
             If ReadyStateVar.ReadyState <> 1 Then
                 'Logs
                 TelbeFen.Mediaplus.Components.Office.V2016.Access.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
@@ -338,7 +338,7 @@ Class AU1x8503
             End If
 
             'test the data source of the report
-            ReadyStateVar = My.Component.PreTest.SourceReportOK(CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_ReportClientsDep_Name"), CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_tableClients_Name"))
+            ReadyStateVar = My.Component.PreTest.SourceReportOK(My.Component.Resources.AuResources.GetStringValue("var_ReportClientsDep_Name"), My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"))
             If ReadyStateVar.ReadyState <> 1 Then
                 'Logs
                 TelbeFen.Mediaplus.Components.Office.V2016.Access.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
@@ -398,7 +398,7 @@ Class AU1x8503
             '______________________________________________________________________
             'get the report
             '______________________________________________________________________
-            reportObject = My.Component.ApplicationManager.Application.Reports.Item(CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_ReportClientsDep_Name"))
+            reportObject = My.Component.ApplicationManager.Application.Reports.Item(My.Component.Resources.AuResources.GetStringValue("var_ReportClientsDep_Name"))
 
             '______________________________________________________________________
             ' .Count the number of groups
@@ -410,7 +410,7 @@ Class AU1x8503
             If nbLevels = 0 Then
                 ' With no grouping at all, the learner gets response SRF. Score is left unset
                 ' here, as on every wrong-answer path. Only the fully correct path sets 100.
-                result.Message = CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_SRF")
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
                 'Logs
                 TelbeFen.Mediaplus.Components.Office.V2016.Access.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_SRF")
                 ' Wrong answers still return Ok. The grade is carried in result.Message and
@@ -426,7 +426,7 @@ Class AU1x8503
                 ' level gives response C. Because this loop runs before the field check, C
                 ' takes precedence over B. Or evaluates both properties.
                 If reportObject.GroupLevel(niveau).GroupHeader Or reportObject.GroupLevel(niveau).GroupFooter Then
-                    result.Message = CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_C")
+                    result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
                     'Logs
                     TelbeFen.Mediaplus.Components.Office.V2016.Access.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_C")
                     Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
@@ -439,7 +439,7 @@ Class AU1x8503
             For level As Integer = 0 To nbLevels - 1
 
                 ' look for the right field... 
-                If reportObject.GroupLevel(level).ControlSource.ToLower = CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_reportFieldVille_Name").ToLower Then
+                If reportObject.GroupLevel(level).ControlSource.ToLower = My.Component.Resources.AuResources.GetStringValue("var_reportFieldVille_Name").ToLower Then
 
                     ' Test Data grouped by the field, order of group ascending ?
                     If Not (reportObject.GroupLevel(level).SortOrder) Then
@@ -459,7 +459,7 @@ Class AU1x8503
             ' .If data are not correct, the test ends with the response Html_Response_B
             '______________________________________________________________________
             If usercode = False Then
-                result.Message = CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_B")
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 'Logs
                 TelbeFen.Mediaplus.Components.Office.V2016.Access.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_B")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)

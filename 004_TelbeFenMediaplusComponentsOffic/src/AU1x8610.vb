@@ -156,7 +156,7 @@ Friend Class AU1x8610
             ' The source and destination file names both come from the unit resources. The
             ' database opened below is looked up with the destination key, so the learner
             ' works on the copy in the working folder and never on the source file.
-            myFileInfo = New FileInfos(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("File_SourceName_1"), CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("File_DestinationName_1"))
+            myFileInfo = New FileInfos(My.Component.Resources.AuResources.GetStringValue("File_SourceName_1"), My.Component.Resources.AuResources.GetStringValue("File_DestinationName_1"))
             myFolderInfos.FileInfosList.Add(myFileInfo)
             ' The working folder was emptied in PreInit, so the copy lands in an empty folder.
             ' OpenCurrentDatabase then opens the copy non-exclusively, with an empty password.
@@ -208,10 +208,10 @@ Friend Class AU1x8610
             End If
 
             ' sélectionner la requete
-            My.Component.ApplicationManager.Application.DoCmd.SelectObject(Microsoft.Office.Interop.Access.AcObjectType.acQuery, CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("var_queryCompteDept_Name"), True)
+            My.Component.ApplicationManager.Application.DoCmd.SelectObject(Microsoft.Office.Interop.Access.AcObjectType.acQuery, My.Component.Resources.AuResources.GetStringValue("var_queryCompteDept_Name"), True)
 
             ' récupérer les champs de la table clients
-            initFieldTable = myCommon.getFields(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("var_tableClients_Name"), Tools.Common.paramField.name, True)
+            initFieldTable = myCommon.getFields(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), Tools.Common.paramField.name, True)
 
             ' ouvrir la requete
             My.Component.ApplicationManager.Application.DoCmd.OpenQuery(CType(My.Component.Resources.AuResources(), ResourceManager).GetStringValue("var_queryCompteDept_Name"), Microsoft.Office.Interop.Access.AcView.acViewDesign, Microsoft.Office.Interop.Access.AcOpenDataMode.acEdit)
@@ -272,21 +272,21 @@ Friend Class AU1x8610
             End If
 
             ' l'existence de la table Clients
-            myAuReady = My.Component.PreTest.isObjectExist(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("var_tableClients_Name"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
+            myAuReady = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
             If (myAuReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myAuReady
             End If
 
             ' l'existence de la requete
-            myAuReady = My.Component.PreTest.isObjectExist(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("var_queryCompteDept_Name"), Microsoft.Office.Interop.Access.AcObjectType.acQuery)
+            myAuReady = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("var_queryCompteDept_Name"), Microsoft.Office.Interop.Access.AcObjectType.acQuery)
             If (myAuReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myAuReady
             End If
 
             ' la monoposition de la requete
-            myAuReady = My.Component.PreTest.isObjectOpened(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("var_queryCompteDept_Name"), Microsoft.Office.Interop.Access.AcObjectType.acQuery)
+            myAuReady = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("var_queryCompteDept_Name"), Microsoft.Office.Interop.Access.AcObjectType.acQuery)
             ' Existence is checked first, so this check only runs on a query that is known to
             ' be present.
             If (myAuReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
@@ -295,7 +295,7 @@ Friend Class AU1x8610
             End If
 
             ' l'activation de la requete
-            myAuReady = My.Component.PreTest.isObjectActivated(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("var_queryCompteDept_Name"), Microsoft.Office.Interop.Access.AcObjectType.acQuery)
+            myAuReady = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("var_queryCompteDept_Name"), Microsoft.Office.Interop.Access.AcObjectType.acQuery)
             If (myAuReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myAuReady
@@ -309,19 +309,19 @@ Friend Class AU1x8610
             End If
 
             ' Propriétés de la requête est valide
-            myAuReady = My.Component.PreTest.IsValidMode(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("var_tableClients_Name"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
+            myAuReady = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
             If (myAuReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myAuReady
             End If
-            myAuReady = My.Component.PreTest.IsValidMode(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("var_queryCompteDept_Name"), Microsoft.Office.Interop.Access.AcObjectType.acQuery)
+            myAuReady = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("var_queryCompteDept_Name"), Microsoft.Office.Interop.Access.AcObjectType.acQuery)
             If (myAuReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myAuReady
             End If
 
             ' vérifier si la requete est srf
-            myAuReady = My.Component.PreTest.TypeQueryOK(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("var_queryCompteDept_Name"), Microsoft.Office.Interop.Access.Dao.QueryDefTypeEnum.dbQSelect)
+            myAuReady = My.Component.PreTest.TypeQueryOK(My.Component.Resources.AuResources.GetStringValue("var_queryCompteDept_Name"), Microsoft.Office.Interop.Access.Dao.QueryDefTypeEnum.dbQSelect)
             ' A totals query is still a select query to DAO. The grouping the learner adds
             ' does not fail this check; changing the query to an action query does.
             If (myAuReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
@@ -330,14 +330,14 @@ Friend Class AU1x8610
             End If
 
             ' la requete est bien en cours sur la table client
-            myAuReady = My.Component.PreTest.SourceQueryOK(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("var_queryCompteDept_Name"), CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("var_tableClients_Name"))
+            myAuReady = My.Component.PreTest.SourceQueryOK(My.Component.Resources.AuResources.GetStringValue("var_queryCompteDept_Name"), My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"))
             If (myAuReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return myAuReady
             End If
 
             ' verifier que les champs n'ont pas été modifier
-            myAuReady = My.Component.PreTest.FieldTableOK(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("var_tableClients_Name"), initFieldTable)
+            myAuReady = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), initFieldTable)
             ' This relies on InitComplete having filled initFieldTable in this same instance.
             ' Otherwise the list is still the empty one created with the object.
             If (myAuReady.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
@@ -385,27 +385,27 @@ Friend Class AU1x8610
         TraceHelp.DebutTrace(Me.GetType.ToString, "Test")
         Try
             ' récupération de la requete
-            Dim myQuerydef As Microsoft.Office.Interop.Access.Dao.QueryDef = My.Component.ApplicationManager.Application.CurrentDb.QueryDefs(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("var_queryCompteDept_Name"))
+            Dim myQuerydef As Microsoft.Office.Interop.Access.Dao.QueryDef = My.Component.ApplicationManager.Application.CurrentDb.QueryDefs(My.Component.Resources.AuResources.GetStringValue("var_queryCompteDept_Name"))
 
             ' récupération des champs de la requete
             Dim myListField As List(Of String) = queryTool.getFields(myQuerydef)
 
             ' réponse B : si la requete ne comporte pas de champ
             If (myListField.Count = 0) Then
-                result.Message = CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Html_Response_B")
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
                 Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' réponse B : si la requete ne commpte pas le nombre de client
-            If (Not queryTool.formatSQLString(myQuerydef.SQL, False, False).ToLower.Contains("count" & CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("var_tableClients_Name").ToLower() & "." & CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("var_fieldCodeCli_Name").ToLower() & " as ") And Not queryTool.formatSQLString(myQuerydef.SQL, False, False).ToLower.Contains("count" & CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("var_fieldCodeCli_Name").ToLower() & " as ")) Then
+            If (Not queryTool.formatSQLString(myQuerydef.SQL, False, False).ToLower.Contains("count" & My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name").ToLower() & "." & My.Component.Resources.AuResources.GetStringValue("var_fieldCodeCli_Name").ToLower() & " as ") And Not queryTool.formatSQLString(myQuerydef.SQL, False, False).ToLower.Contains("count" & My.Component.Resources.AuResources.GetStringValue("var_fieldCodeCli_Name").ToLower() & " as ")) Then
                 ' Reached only when neither accepted form is in the formatted, lowercased SQL.
                 ' Those forms are "count" followed directly by "table.field" and then " as ",
                 ' or "count" followed directly by "field" and then " as ". Both require an
                 ' alias after the count. They also rely on formatSQLString removing whatever
                 ' separates count from its argument, because a raw "count(" is never followed
                 ' directly by the name.
-                result.Message = CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Html_Response_B")
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
                 Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -415,8 +415,8 @@ Friend Class AU1x8610
                 ' Matching is by lowercased substring. Any selected field whose text merely
                 ' contains one of these client field names counts as an extra field, including
                 ' an aliased or qualified one.
-                If (field.ToLower.Contains(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("var_fieldTitre_Name").ToLower()) Or field.ToLower.Contains(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("var_fieldName_Name").ToLower()) Or field.ToLower.Contains(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("var_fieldAddress_Name").ToLower()) Or field.ToLower.Contains(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("var_fieldCp_Name").ToLower()) Or field.ToLower.Contains(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("var_fieldTown_Name").ToLower()) Or field.ToLower.Contains(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("var_fieldDate_Name").ToLower()) Or field.ToLower.Contains(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("var_fieldObservations_Name").ToLower())) Then
-                    result.Message = CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Html_Response_A")
+                If (field.ToLower.Contains(My.Component.Resources.AuResources.GetStringValue("var_fieldTitre_Name").ToLower()) Or field.ToLower.Contains(My.Component.Resources.AuResources.GetStringValue("var_fieldName_Name").ToLower()) Or field.ToLower.Contains(My.Component.Resources.AuResources.GetStringValue("var_fieldAddress_Name").ToLower()) Or field.ToLower.Contains(My.Component.Resources.AuResources.GetStringValue("var_fieldCp_Name").ToLower()) Or field.ToLower.Contains(My.Component.Resources.AuResources.GetStringValue("var_fieldTown_Name").ToLower()) Or field.ToLower.Contains(My.Component.Resources.AuResources.GetStringValue("var_fieldDate_Name").ToLower()) Or field.ToLower.Contains(My.Component.Resources.AuResources.GetStringValue("var_fieldObservations_Name").ToLower())) Then
+                    result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
                     TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
                     Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
@@ -426,7 +426,7 @@ Friend Class AU1x8610
             If (queryTool.hasCondition(myQuerydef) Or queryTool.hasHaving(myQuerydef)) Then
                 ' Any WHERE or HAVING criteria give this message, even when the count and the
                 ' grouping are right, because this rule runs before the grouping rules.
-                result.Message = CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Html_Response_SRF")
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
                 Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -435,24 +435,24 @@ Friend Class AU1x8610
             If (Not queryTool.hasGroup(myQuerydef)) Then
                 ' With no grouping at all, the message is the same as for a grouping on the
                 ' wrong field.
-                result.Message = CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Html_Response_D")
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_D")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
                 Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
-            ElseIf (Not queryTool.getGroups(myQuerydef).Contains(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("var_tableClients_Name").ToLower() & "." & CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("var_fieldDepartement_Name").ToLower()) And Not queryTool.getGroups(myQuerydef).Contains(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("var_fieldDepartement_Name").ToLower())) Then
+            ElseIf (Not queryTool.getGroups(myQuerydef).Contains(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name").ToLower() & "." & My.Component.Resources.AuResources.GetStringValue("var_fieldDepartement_Name").ToLower()) And Not queryTool.getGroups(myQuerydef).Contains(My.Component.Resources.AuResources.GetStringValue("var_fieldDepartement_Name").ToLower())) Then
                 ' Both the qualified and the unqualified department name are accepted. Both
                 ' are compared in lowercase, so a mixed-case entry from getGroups would not
                 ' match.
-                result.Message = CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Html_Response_D")
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_D")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
                 Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' réponse E : vérifier que la requete comporte le champ departement
-            If (Not myListField.Contains(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("var_fieldDepartement_Name"))) Then
+            If (Not myListField.Contains(My.Component.Resources.AuResources.GetStringValue("var_fieldDepartement_Name"))) Then
                 ' Unlike the checks above, List.Contains is an exact, case-sensitive
                 ' comparison with the resource value. A field that differs only in case, or
                 ' that carries a table prefix, fails here.
-                result.Message = CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Html_Response_E")
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_E")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_E")
                 Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If

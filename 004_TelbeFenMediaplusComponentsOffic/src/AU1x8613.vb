@@ -120,7 +120,7 @@ Friend Class AU1x8613
             ficlFileCopy.DestinationFolder = Paths.WorkingFolder
             ' The source and destination names come from resources. The copy is opened below
             ' through the Paths entry with the same key, File_DestinationName_1.
-            fi = New FileInfos(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("File_SourceName_1"), CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            fi = New FileInfos(My.Component.Resources.AuResources.GetStringValue("File_SourceName_1"), My.Component.Resources.AuResources.GetStringValue("File_DestinationName_1"))
             ficlFileCopy.FileInfosList.Add(fi)
             Client.Plugin.Base.Component.FileSystem.FileCopy(ficlFileCopy, False)
 
@@ -155,10 +155,10 @@ Friend Class AU1x8613
                 Return initCompleteReadyState
             End If
             '' Ouevrture d'objet exemple
-            My.Component.ApplicationManager.Application.DoCmd.SelectObject(AcObjectType.acQuery, CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("var_QuerySelect"), True)
+            My.Component.ApplicationManager.Application.DoCmd.SelectObject(AcObjectType.acQuery, My.Component.Resources.AuResources.GetStringValue("var_QuerySelect"), True)
             '' Recupération et stockage dans une liste de champs de tables pour un traitement ulterieur 
-            initFieldClientsTable = common.getFields(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("var_tableClients_Name"), common.paramField.name, True)
-            initFieldCommandesTable = common.getFields(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("var_tableCommandes_Name"), common.paramField.name, True)
+            initFieldClientsTable = common.getFields(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), common.paramField.name, True)
+            initFieldCommandesTable = common.getFields(My.Component.Resources.AuResources.GetStringValue("var_tableCommandes_Name"), common.paramField.name, True)
             initCompleteReadyState = My.Component.InitComplete.FinalTasks()
             If initCompleteReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
@@ -200,13 +200,13 @@ Friend Class AU1x8613
 
 
             ' Both tables must exist before their mode and fields are checked below.
-            pretestReadyState = My.Component.PreTest.isObjectExist(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("var_tableClients_Name"), AcObjectType.acTable)
+            pretestReadyState = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), AcObjectType.acTable)
             If pretestReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return pretestReadyState
             End If
 
-            pretestReadyState = My.Component.PreTest.isObjectExist(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("var_tableCommandes_Name"), AcObjectType.acTable)
+            pretestReadyState = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("var_tableCommandes_Name"), AcObjectType.acTable)
             If pretestReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return pretestReadyState
@@ -219,25 +219,25 @@ Friend Class AU1x8613
                 Return pretestReadyState
             End If
 
-            pretestReadyState = My.Component.PreTest.IsValidMode(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("var_tableClients_Name"), AcObjectType.acTable)
+            pretestReadyState = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), AcObjectType.acTable)
             If pretestReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return pretestReadyState
             End If
-            pretestReadyState = My.Component.PreTest.IsValidMode(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("var_tableCommandes_Name"), AcObjectType.acTable)
+            pretestReadyState = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("var_tableCommandes_Name"), AcObjectType.acTable)
             If pretestReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return pretestReadyState
             End If
 
             ' Detects changes the learner made to the table structure since InitComplete.
-            pretestReadyState = My.Component.PreTest.FieldTableOK(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("var_tableClients_Name"), initFieldClientsTable)
+            pretestReadyState = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), initFieldClientsTable)
             If pretestReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return pretestReadyState
             End If
 
-            pretestReadyState = My.Component.PreTest.FieldTableOK(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("var_tableCommandes_Name"), initFieldCommandesTable)
+            pretestReadyState = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("var_tableCommandes_Name"), initFieldCommandesTable)
             If pretestReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return pretestReadyState
@@ -282,7 +282,7 @@ Friend Class AU1x8613
             ' No left-join query at all: the unit still returns Ok, and the failure reaches the
             ' learner only through the message, with Score left as the fresh Result's default.
             If myListQuery.Count = 0 Then
-                result.Message = (CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Html_Response_SRF"))
+                result.Message = (My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF"))
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -296,14 +296,14 @@ Friend Class AU1x8613
                 ' Needs exactly two tables, clients first and orders second, compared
                 ' case-insensitively, so the same join written with the tables the other way round
                 ' is rejected.
-                If listeTables.Count = 2 AndAlso (listeTables(0).ToLower = CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("var_tableClients_Name").ToLower And listeTables(1).ToLower = CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("var_tableCommandes_Name").ToLower) Then
+                If listeTables.Count = 2 AndAlso (listeTables(0).ToLower = My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name").ToLower And listeTables(1).ToLower = My.Component.Resources.AuResources.GetStringValue("var_tableCommandes_Name").ToLower) Then
                     ' Replace removes every "where " in the lowercased condition, not only the
                     ' leading keyword.
                     Dim sqlCondition As String = myQuery.formatSQLString(myQuery.getSQLCondition(q), False, False).ToLower.Replace("where ", "")
                     ' Accepts the bare field followed by " is null", or the orders-qualified form.
                     ' Both are substring tests, so the text may appear anywhere in the condition,
                     ' next to other clauses.
-                    If sqlCondition.Contains(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("var_fieldCodeCli_Name").ToLower & " is null") Or sqlCondition.Contains(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("var_tableCommandes_Name").ToLower & "." & CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("var_fieldCodeCli_Name").ToLower & " is null") Then
+                    If sqlCondition.Contains(My.Component.Resources.AuResources.GetStringValue("var_fieldCodeCli_Name").ToLower & " is null") Or sqlCondition.Contains(My.Component.Resources.AuResources.GetStringValue("var_tableCommandes_Name").ToLower & "." & My.Component.Resources.AuResources.GetStringValue("var_fieldCodeCli_Name").ToLower & " is null") Then
                         isConditionOK = True
                         ' The first matching query is enough, and the remaining queries are not
                         ' examined.
@@ -312,7 +312,7 @@ Friend Class AU1x8613
                 End If
             Next
             If isConditionOK = False Then
-                result.Message = (CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Html_Response_B"))
+                result.Message = (My.Component.Resources.AuResources.GetStringValue("Html_Response_B"))
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If

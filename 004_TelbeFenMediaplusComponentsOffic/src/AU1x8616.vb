@@ -123,8 +123,8 @@ Friend Class AU1x8616
             oFoldersInfoSource.SourceFolder = Paths.SourceFilePath
             oFoldersInfoSource.DestinationFolder = Paths.WorkingFolder
 
-            oFileInfoSource = New Client.Plugin.Base.Component.FileInfos(CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_SourceName_1"), _
-            CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            oFileInfoSource = New Client.Plugin.Base.Component.FileInfos(My.Component.Resources.AuResources.GetStringValue("File_SourceName_1"), _
+            My.Component.Resources.AuResources.GetStringValue("File_DestinationName_1"))
             oFoldersInfoSource.FileInfosList.Add(oFileInfoSource)
             ' The copy must finish before the database is opened below, because both use the
             ' File_DestinationName_1 key.
@@ -165,8 +165,8 @@ Friend Class AU1x8616
 
             ' The query is selected in the navigation pane and then opened in design view and edit
             ' mode, so the candidate starts inside that query.
-            My.Component.ApplicationManager.Application.DoCmd.SelectObject(AcObjectType.acQuery, CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_queryClients_Name"), True)
-            My.Component.ApplicationManager.Application.DoCmd.OpenQuery(CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_queryClients_Name"), AcView.acViewDesign, AcOpenDataMode.acEdit)
+            My.Component.ApplicationManager.Application.DoCmd.SelectObject(AcObjectType.acQuery, My.Component.Resources.AuResources.GetStringValue("var_queryClients_Name"), True)
+            My.Component.ApplicationManager.Application.DoCmd.OpenQuery(My.Component.Resources.AuResources.GetStringValue("var_queryClients_Name"), AcView.acViewDesign, AcOpenDataMode.acEdit)
 
             returnValue = My.Component.InitComplete.FinalTasks()
             If returnValue.ReadyState <> ReadyState.EnuReadyState.Ok Then
@@ -213,7 +213,7 @@ Friend Class AU1x8616
             End If
 
             'Objet existe
-            returnValue = My.Component.PreTest.isObjectExist(CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_queryClients_Name"), AcObjectType.acQuery)
+            returnValue = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("var_queryClients_Name"), AcObjectType.acQuery)
             If returnValue.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnValue
@@ -221,13 +221,13 @@ Friend Class AU1x8616
 
             ' The query must be both open and the active object. Closing it, or leaving focus on
             ' another object, stops the test before it is scored.
-            returnValue = My.Component.PreTest.isObjectOpened(CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_queryClients_Name"), AcObjectType.acQuery)
+            returnValue = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("var_queryClients_Name"), AcObjectType.acQuery)
             If returnValue.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnValue
             End If
 
-            returnValue = My.Component.PreTest.isObjectActivated(CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_queryClients_Name"), AcObjectType.acQuery)
+            returnValue = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("var_queryClients_Name"), AcObjectType.acQuery)
             If returnValue.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnValue
@@ -241,14 +241,14 @@ Friend Class AU1x8616
             End If
 
             'Mode de la table source
-            returnValue = My.Component.PreTest.IsValidMode(CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_tableClients_Name"), AcObjectType.acTable)
+            returnValue = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), AcObjectType.acTable)
             If returnValue.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnValue
             End If
 
             'Mode de la requete attendue
-            returnValue = My.Component.PreTest.IsValidMode(CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_queryClients_Name"), AcObjectType.acQuery)
+            returnValue = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("var_queryClients_Name"), AcObjectType.acQuery)
             If returnValue.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnValue
@@ -256,7 +256,7 @@ Friend Class AU1x8616
 
             ' This checks the query against the clients table that was checked just above, before
             ' any scoring takes place.
-            returnValue = My.Component.PreTest.SourceQueryOK(CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_queryClients_Name"), CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_tableClients_Name"))
+            returnValue = My.Component.PreTest.SourceQueryOK(My.Component.Resources.AuResources.GetStringValue("var_queryClients_Name"), My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"))
             If returnValue.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnValue
@@ -299,45 +299,45 @@ Friend Class AU1x8616
         Try
             'executer les differentes fonctions
 
-            SRF = My.Component.ApplicationManager.Application.CurrentDb.QueryDefs(CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_queryClients_Name"))
+            SRF = My.Component.ApplicationManager.Application.CurrentDb.QueryDefs(My.Component.Resources.AuResources.GetStringValue("var_queryClients_Name"))
             ' These values are the DAO query type codes. Each one except 80 fills #1 of
             ' Html_Response_SRF with a label naming the type the candidate built.
             Select Case SRF.Type
 
                 Case 0 ' dbQSelect
                     'ici c'est une requete simple de selection
-                    messageResul = CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_SRF").Replace("#1", CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_selection_Type"))
+                    messageResul = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF").Replace("#1", My.Component.Resources.AuResources.GetStringValue("var_selection_Type"))
 
                 Case 16 ' dbQCrosstab
-                    messageResul = CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_SRF").Replace("#1", CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_analyse_Type"))
+                    messageResul = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF").Replace("#1", My.Component.Resources.AuResources.GetStringValue("var_analyse_Type"))
 
                 Case 32 ' dbQDelete
-                    messageResul = CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_SRF").Replace("#1", CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_delete_Type"))
+                    messageResul = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF").Replace("#1", My.Component.Resources.AuResources.GetStringValue("var_delete_Type"))
 
                 Case 48 ' dbQUpdate
-                    messageResul = CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_SRF").Replace("#1", CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_update_Type"))
+                    messageResul = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF").Replace("#1", My.Component.Resources.AuResources.GetStringValue("var_update_Type"))
 
                 Case 64 ' dbQAppend
-                    messageResul = CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_SRF").Replace("#1", CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_add_Type"))
+                    messageResul = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF").Replace("#1", My.Component.Resources.AuResources.GetStringValue("var_add_Type"))
 
                 Case 80 ' dbQMakeTable
                     'ici c'est une requete creation
                     messageResul = ""
 
                 Case 96 ' dbQDDL
-                    messageResul = CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_SRF").Replace("#1", CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_data_Type"))
+                    messageResul = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF").Replace("#1", My.Component.Resources.AuResources.GetStringValue("var_data_Type"))
 
                 Case 112 ' dbQSQLPassThrough
-                    messageResul = CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_SRF").Replace("#1", CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_direct_Type"))
+                    messageResul = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF").Replace("#1", My.Component.Resources.AuResources.GetStringValue("var_direct_Type"))
 
                 Case 128 ' dbQUnion
-                    messageResul = CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_SRF").Replace("#1", CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_union_Type"))
+                    messageResul = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF").Replace("#1", My.Component.Resources.AuResources.GetStringValue("var_union_Type"))
 
                 Case 240 ' dbQSetOperation
-                    messageResul = CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_SRF").Replace("#1", CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_action_Type"))
+                    messageResul = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF").Replace("#1", My.Component.Resources.AuResources.GetStringValue("var_action_Type"))
 
                 Case Else
-                    messageResul = CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_SRF").Replace("#1", CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_unknown_Type"))
+                    messageResul = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF").Replace("#1", My.Component.Resources.AuResources.GetStringValue("var_unknown_Type"))
             End Select
 
             ' Every query type except 80 (make-table) ends here with the type feedback only. Score
@@ -358,8 +358,8 @@ Friend Class AU1x8616
             Dim leftText As String = SQLText.Substring(0, SQLText.IndexOf(" from"))
 
             'Une requète avec un Insert Case est utilisée pour la création de la table 
-            If Not (leftText.EndsWith(String.Format(" into {0}", CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_tableCreate_Name").ToLower)) OrElse leftText.Contains(String.Format(" into {0} ", CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_tableCreate_Name").ToLower))) Then
-                result.Message = CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_B")
+            If Not (leftText.EndsWith(String.Format(" into {0}", My.Component.Resources.AuResources.GetStringValue("var_tableCreate_Name").ToLower)) OrElse leftText.Contains(String.Format(" into {0} ", My.Component.Resources.AuResources.GetStringValue("var_tableCreate_Name").ToLower))) Then
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
                 Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
@@ -368,7 +368,7 @@ Friend Class AU1x8616
             ' " in that part gets Html_Response_C. This check only runs once the target name has
             ' matched.
             If leftText.Contains(" in ") Then
-                result.Message = CType(My.Component.Resources.AuResources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_C")
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
                 Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If

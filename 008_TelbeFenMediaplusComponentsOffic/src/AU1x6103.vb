@@ -144,7 +144,7 @@ Friend Class AU1x6103
             foldersInfos.SourceFolder = Me.Paths.SourceFilePath
             foldersInfos.DestinationFolder = Me.Paths.WorkingFolder
 
-            copyFileInfos = New TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileInfos(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("File_SourceName_1"), CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            copyFileInfos = New TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileInfos(My.Component.Resources.AuResources.GetStringValue("File_SourceName_1"), My.Component.Resources.AuResources.GetStringValue("File_DestinationName_1"))
             foldersInfos.FileInfosList.Add(copyFileInfos)
 
             TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileSystem.FileCopy(foldersInfos, False)
@@ -194,13 +194,13 @@ Friend Class AU1x6103
             End If
 
             'provoquer l'ouverture du formulaires
-            CType(My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Access._Application).DoCmd.SelectObject(Microsoft.Office.Interop.Access.AcObjectType.acForm, CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Form"), True)
-            CType(My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Access._Application).DoCmd.OpenForm(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Form"))
+            CType(My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Access._Application).DoCmd.SelectObject(Microsoft.Office.Interop.Access.AcObjectType.acForm, My.Component.Resources.AuResources.GetStringValue("Var_Form"), True)
+            CType(My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Access._Application).DoCmd.OpenForm(My.Component.Resources.AuResources.GetStringValue("Var_Form"))
 
             ' The field list is captured here, right after the copied database opens and
             ' before the learner edits it. Test uses it as the reference that the response
             ' table must keep.
-            initFieldTable = common.getFields103(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_NameInitTable"), Tools.Common.paramField.nameAndSize, True)
+            initFieldTable = common.getFields103(My.Component.Resources.AuResources.GetStringValue("Var_NameInitTable"), Tools.Common.paramField.nameAndSize, True)
 
             ' Tâches finales
             ReadyState = My.Component.InitComplete.FinalTasks()
@@ -265,14 +265,14 @@ Friend Class AU1x6103
             End If
 
             ' Vérifie que la table est ouverte
-            ReadyState = My.Component.PreTest.IsValidMode(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_NameInitTable"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
+            ReadyState = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_NameInitTable"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
             If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return ReadyState
             End If
 
             ' Vérifie que la tables réponse est ouverte
-            ReadyState = My.Component.PreTest.IsValidMode(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_NameEndTable"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
+            ReadyState = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_NameEndTable"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
             If ReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return ReadyState
@@ -326,15 +326,15 @@ Friend Class AU1x6103
                 ' The initial table is looked for by name, ignoring case. If it still exists,
                 ' the score is 0 and the test stops at once, even if the response table was
                 ' already found.
-                If CType(CType(My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Access._Application).CurrentDb().TableDefs(i), Microsoft.Office.Interop.Access.Dao.TableDef).Name.ToLower() = CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_NameInitTable").ToLower() Then
+                If CType(CType(My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Access._Application).CurrentDb().TableDefs(i), Microsoft.Office.Interop.Access.Dao.TableDef).Name.ToLower() = My.Component.Resources.AuResources.GetStringValue("Var_NameInitTable").ToLower() Then
                     result.Score = 0
-                    result.Message = CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Html_Response_A")
+                    result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
                     Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_A")
                     ' A wrong answer is still a completed test, so the ReadyState is Ok and
                     ' the grade is carried in result.
                     Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
-                If CType(CType(My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Access._Application).CurrentDb().TableDefs(i), Microsoft.Office.Interop.Access.Dao.TableDef).Name.ToLower() = CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_NameEndTable").ToLower() Then
+                If CType(CType(My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Access._Application).CurrentDb().TableDefs(i), Microsoft.Office.Interop.Access.Dao.TableDef).Name.ToLower() = My.Component.Resources.AuResources.GetStringValue("Var_NameEndTable").ToLower() Then
                     responseTable = CType(My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Access._Application).CurrentDb().TableDefs(i)
                 End If
             Next
@@ -342,25 +342,25 @@ Friend Class AU1x6103
             ' Html_Response_B, C and D leave Score as the new Result set it. Only the
             ' initial-table case sets 0 and only a full pass sets 100.
             If responseTable Is Nothing Then
-                result.Message = CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Html_Response_B")
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_B")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Read after the learner's changes, with the same field parameter as the list
             ' taken in InitComplete, so that Equals103 compares like with like.
-            fields = common.getFields103(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_NameEndTable"), Tools.Common.paramField.nameAndSize, False)
+            fields = common.getFields103(My.Component.Resources.AuResources.GetStringValue("Var_NameEndTable"), Tools.Common.paramField.nameAndSize, False)
 
             ' Vérifie que les champs sont identiques à ceux de départ
             If Not Equals103(initFieldTable, fields) Then
-                result.Message = CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Html_Response_C")
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_C")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Vérifie que la table ne contient pas de données
             If responseTable.RecordCount <> 0 Then
-                result.Message = CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Html_Response_D")
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_D")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_D")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If

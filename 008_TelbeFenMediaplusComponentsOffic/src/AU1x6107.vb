@@ -140,7 +140,7 @@ Friend Class AU1x6107
             myFolderInfos = New FolderInfos()
             myFolderInfos.SourceFolder = Paths.SourceFilePath
             myFolderInfos.DestinationFolder = Paths.WorkingFolder
-            fi = New FileInfos(DirectCast(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("File_SourceName_1"), DirectCast(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            fi = New FileInfos(My.Component.Resources.AuResources.GetStringValue("File_SourceName_1"), My.Component.Resources.AuResources.GetStringValue("File_DestinationName_1"))
             myFolderInfos.FileInfosList.Add(fi)
             ' The learner always works on this copy in the working folder, never on the source
             ' file. PreInit empties that folder first.
@@ -195,18 +195,18 @@ Friend Class AU1x6107
             End If
 
             'ouvrir la table 
-            ApplicationManager.Application.DoCmd.SelectObject(Microsoft.Office.Interop.Access.AcObjectType.acTable, DirectCast(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Var_Table"), True)
-            ApplicationManager.Application.DoCmd.OpenTable(DirectCast(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcView.acViewNormal, Microsoft.Office.Interop.Access.AcOpenDataMode.acEdit)
+            ApplicationManager.Application.DoCmd.SelectObject(Microsoft.Office.Interop.Access.AcObjectType.acTable, My.Component.Resources.AuResources.GetStringValue("Var_Table"), True)
+            ApplicationManager.Application.DoCmd.OpenTable(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcView.acViewNormal, Microsoft.Office.Interop.Access.AcOpenDataMode.acEdit)
 
             'Recuperer  les names of field
-            initFieldTable = common.getFields(DirectCast(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Var_Table"), paramField.name, True)
+            initFieldTable = common.getFields(My.Component.Resources.AuResources.GetStringValue("Var_Table"), paramField.name, True)
 
             'Get the number of Record 
-            countRecord = ApplicationManager.Application.CurrentDb().TableDefs(DirectCast(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Var_Table")).RecordCount
+            countRecord = ApplicationManager.Application.CurrentDb().TableDefs(My.Component.Resources.AuResources.GetStringValue("Var_Table")).RecordCount
 
             ' SelTop acts on the active datasheet, so this line must follow OpenTable. CInt throws
             ' if Var_Number is not numeric, and that is reported as AU1x6107_InitComplete_Error.
-            ApplicationManager.Application.Screen.ActiveDatasheet.SelTop = CInt(DirectCast(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Var_Number"))
+            ApplicationManager.Application.Screen.ActiveDatasheet.SelTop = CInt(My.Component.Resources.AuResources.GetStringValue("Var_Number"))
 
             'Final Task 
             ret = My.Component.InitComplete.FinalTasks()
@@ -265,21 +265,21 @@ Friend Class AU1x6107
             End If
 
             'Vérifier l'existance de la table 
-            res = My.Component.PreTest.isObjectExist(DirectCast(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
+            res = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
             If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return res
             End If
 
             'Vérifier que la table est pas ouverte
-            res = My.Component.PreTest.isObjectOpened(DirectCast(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
+            res = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
             If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return res
             End If
 
             'Vérifier que la table est activer 
-            res = My.Component.PreTest.isObjectActivated(DirectCast(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
+            res = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
             If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return res
@@ -294,14 +294,14 @@ Friend Class AU1x6107
 
 
             'Vérifier que la vue de la table est ok
-            res = My.Component.PreTest.IsValidMode(DirectCast(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
+            res = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
             If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return res
             End If
 
             'Vérifier que la vue est en feuille de donnnées
-            res = My.Component.PreTest.isTableViewOk(DirectCast(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcCurrentView.acCurViewDatasheet)
+            res = My.Component.PreTest.isTableViewOk(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcCurrentView.acCurViewDatasheet)
             If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return res
@@ -309,14 +309,14 @@ Friend Class AU1x6107
 
 
             'Vérifier que la table en question on a bien les grandes familles et le titre
-            res = My.Component.PreTest.FieldTableOK(DirectCast(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Var_Table"), initFieldTable)
+            res = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("Var_Table"), initFieldTable)
             If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return res
             End If
 
             'Vérifier le nombre de Record 
-            res = My.Component.PreTest.CountRecord(DirectCast(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Var_Table"), countRecord)
+            res = My.Component.PreTest.CountRecord(My.Component.Resources.AuResources.GetStringValue("Var_Table"), countRecord)
             If res.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return res
@@ -367,17 +367,17 @@ Friend Class AU1x6107
         TraceHelp.DebutTrace(Me.GetType.ToString, "Test")
         Try
             ' open a record set of the table 
-            rs = ApplicationManager.Application.CurrentDb.OpenRecordset(DirectCast(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.Dao.RecordsetTypeEnum.dbOpenTable)
+            rs = ApplicationManager.Application.CurrentDb.OpenRecordset(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.Dao.RecordsetTypeEnum.dbOpenTable)
             ' Set the Index
             rs.Index = "PrimaryKey"
 
             ' Check if field is correct for the First Record
-            rs.Seek("=", DirectCast(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Var_Code"))
+            rs.Seek("=", My.Component.Resources.AuResources.GetStringValue("Var_Code"))
             ' NoMatch means no row has the Var_Code key. Each mistake path returns an Ok state
             ' with only a message, so the exercise ends normally, Score is never assigned, and
             ' only the full pass below sets it to 100.
             If rs.NoMatch Then
-                result.Message = DirectCast(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Html_Response_A")
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -386,8 +386,8 @@ Friend Class AU1x6107
             ' table needs at least nine fields. A shorter list throws here and is reported as
             ' AU1x6107_Test_Error. OrElse stops a null value from being compared, and both sides
             ' are lowercased so that case is ignored.
-            If IsDBNull(rs.Fields(initFieldTable(3)).Value) OrElse rs.Fields(initFieldTable(3)).Value.ToString.ToLower <> DirectCast(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Var_Adress").ToLower Then
-                result.Message = DirectCast(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Html_Response_B")
+            If IsDBNull(rs.Fields(initFieldTable(3)).Value) OrElse rs.Fields(initFieldTable(3)).Value.ToString.ToLower <> My.Component.Resources.AuResources.GetStringValue("Var_Adress").ToLower Then
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -395,13 +395,13 @@ Friend Class AU1x6107
             ' The null check must stay ahead of the Var_Obs comparison, so an empty field gets
             ' message D instead of reaching the comparison that leads to message C.
             If IsDBNull(rs.Fields(initFieldTable(8)).Value) Then
-                result.Message = DirectCast(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Html_Response_D")
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_D")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
-            If rs.Fields(initFieldTable(8)).Value.ToString.ToLower = DirectCast(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Var_Obs").ToLower Then
-                result.Message = DirectCast(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Html_Response_C")
+            If rs.Fields(initFieldTable(8)).Value.ToString.ToLower = My.Component.Resources.AuResources.GetStringValue("Var_Obs").ToLower Then
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If

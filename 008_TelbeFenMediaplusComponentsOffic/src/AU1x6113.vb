@@ -149,7 +149,7 @@ Friend Class AU1x6113
             moFolderInfos.DestinationFolder = Paths.WorkingFolder
 
             ' Copie du fichier de travail
-            moFileInfos = New Client.Plugin.Base.Component.FileInfos(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("File_SourceName_1"), CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            moFileInfos = New Client.Plugin.Base.Component.FileInfos(My.Component.Resources.AuResources.GetStringValue("File_SourceName_1"), My.Component.Resources.AuResources.GetStringValue("File_DestinationName_1"))
             ' The File_DestinationName_1 key is also passed to Paths.Item when the copy is
             ' opened, checked in PreTest and closed in TestComplete, so these must stay in
             ' step.
@@ -200,17 +200,17 @@ Friend Class AU1x6113
             End If
 
             ' On sélectionne et ouvre la table à filtrer
-            My.Component.ApplicationManager.Application.DoCmd.SelectObject(Microsoft.Office.Interop.Access.AcObjectType.acTable, CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Table"), True)
+            My.Component.ApplicationManager.Application.DoCmd.SelectObject(Microsoft.Office.Interop.Access.AcObjectType.acTable, My.Component.Resources.AuResources.GetStringValue("Var_Table"), True)
             ' The table must be open and active in datasheet view before
             ' Screen.ActiveDatasheet is read below. PreTest later requires the same datasheet
             ' view.
-            My.Component.ApplicationManager.Application.DoCmd.OpenTable(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcView.acViewNormal, Microsoft.Office.Interop.Access.AcOpenDataMode.acEdit)
+            My.Component.ApplicationManager.Application.DoCmd.OpenTable(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcView.acViewNormal, Microsoft.Office.Interop.Access.AcOpenDataMode.acEdit)
 
             ' Initialisation des champs pour verifier que rien a été rajouté lors du test
-            Me.initFieldTable = commonTools.getFields(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Table"), Tools.Common.paramField.name, True)
+            Me.initFieldTable = commonTools.getFields(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Tools.Common.paramField.name, True)
 
             ' Récupère le "nombre" d'enregistrements
-            Me.countRecord = (My.Component.ApplicationManager.Application.CurrentDb.TableDefs(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Table"))).RecordCount
+            Me.countRecord = (My.Component.ApplicationManager.Application.CurrentDb.TableDefs(My.Component.Resources.AuResources.GetStringValue("Var_Table"))).RecordCount
 
             ' Permet d'ouvrir la table au point 6 avec le texte du filtre déjà appliqué
             My.Component.ApplicationManager.Application.Screen.ActiveDatasheet.FilterOn = True
@@ -265,19 +265,19 @@ Friend Class AU1x6113
                 Return state
             End If
 
-            state = My.Component.PreTest.isObjectExist(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
+            state = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
             If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
-            state = My.Component.PreTest.isObjectOpened(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
+            state = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
             If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
-            state = My.Component.PreTest.isObjectActivated(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
+            state = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
             If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
@@ -289,27 +289,27 @@ Friend Class AU1x6113
                 Return state
             End If
 
-            state = My.Component.PreTest.IsValidMode(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
+            state = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
             If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
-            state = My.Component.PreTest.isTableViewOk(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcCurrentView.acCurViewDatasheet)
+            state = My.Component.PreTest.isTableViewOk(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcCurrentView.acCurViewDatasheet)
             If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
             ' Compares against the field names captured in InitComplete.
-            state = My.Component.PreTest.FieldTableOK(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Table"), Me.initFieldTable)
+            state = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Me.initFieldTable)
             If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
             ' Compares against the record count captured in InitComplete.
-            state = My.Component.PreTest.CountRecord(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Table"), Me.countRecord)
+            state = My.Component.PreTest.CountRecord(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Me.countRecord)
             If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
@@ -364,8 +364,8 @@ Friend Class AU1x6113
             ' Brackets are removed before every comparison, so [Field] and Field match alike.
             ' Each failing check still returns IsReady with only a message set; the score is
             ' set only when every check passes.
-            If My.Component.ApplicationManager.Application.Screen.ActiveDatasheet.FilterOn = False OrElse My.Component.ApplicationManager.Application.Screen.ActiveDatasheet.Filter.Replace("[", "").Replace("]", "").IndexOf(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_FilterTitle")) = -1 Then
-                result.Message = CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Html_Response_A")
+            If My.Component.ApplicationManager.Application.Screen.ActiveDatasheet.FilterOn = False OrElse My.Component.ApplicationManager.Application.Screen.ActiveDatasheet.Filter.Replace("[", "").Replace("]", "").IndexOf(My.Component.Resources.AuResources.GetStringValue("Var_FilterTitle")) = -1 Then
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -373,8 +373,8 @@ Friend Class AU1x6113
             ' The title clause must appear as field="value" with no spaces. For example, with
             ' Var_FilterTitle = Ti and Var_Title = X, the bracket-free filter must contain
             ' Ti="X".
-            If (My.Component.ApplicationManager.Application.Screen.ActiveDatasheet.Filter.Replace("[", "").Replace("]", "").IndexOf(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_FilterTitle") & "=" & """" & CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Title") & """")) = -1 Then
-                result.Message = CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Html_Response_B")
+            If (My.Component.ApplicationManager.Application.Screen.ActiveDatasheet.Filter.Replace("[", "").Replace("]", "").IndexOf(My.Component.Resources.AuResources.GetStringValue("Var_FilterTitle") & "=" & """" & My.Component.Resources.AuResources.GetStringValue("Var_Title") & """")) = -1 Then
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -382,8 +382,8 @@ Friend Class AU1x6113
             ' No "=" is inserted before the quoted town, unlike the title check. The matched
             ' text is the Var_FilterVille value followed directly by the quoted Var_Ville
             ' value, so that resource must carry its own operator.
-            If (My.Component.ApplicationManager.Application.Screen.ActiveDatasheet.Filter.Replace("[", "").Replace("]", "").IndexOf(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_FilterVille") & """" & CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Ville") & """")) = -1 Then
-                result.Message = CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Html_Response_C")
+            If (My.Component.ApplicationManager.Application.Screen.ActiveDatasheet.Filter.Replace("[", "").Replace("]", "").IndexOf(My.Component.Resources.AuResources.GetStringValue("Var_FilterVille") & """" & My.Component.Resources.AuResources.GetStringValue("Var_Ville") & """")) = -1 Then
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -392,14 +392,14 @@ Friend Class AU1x6113
             ' first, or "(((U))) AND (T)" with the title clause U first. Any other spacing or
             ' nesting of parentheses ends in Html_Response_D, even after checks B and C have
             ' passed.
-            criteres = "(((" & CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_FilterVille") & """" & CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Ville") & """" & "))) AND (" & CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_FilterTitle") & "=" & """" & CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Title") & """" & ")"
-            criteres2 = "(((" & CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_FilterTitle") & "=" & """" & CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Title") & """" & "))) AND (" & CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_FilterVille") & """" & CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Ville") & """" & ")"
+            criteres = "(((" & My.Component.Resources.AuResources.GetStringValue("Var_FilterVille") & """" & My.Component.Resources.AuResources.GetStringValue("Var_Ville") & """" & "))) AND (" & My.Component.Resources.AuResources.GetStringValue("Var_FilterTitle") & "=" & """" & My.Component.Resources.AuResources.GetStringValue("Var_Title") & """" & ")"
+            criteres2 = "(((" & My.Component.Resources.AuResources.GetStringValue("Var_FilterTitle") & "=" & """" & My.Component.Resources.AuResources.GetStringValue("Var_Title") & """" & "))) AND (" & My.Component.Resources.AuResources.GetStringValue("Var_FilterVille") & """" & My.Component.Resources.AuResources.GetStringValue("Var_Ville") & """" & ")"
 
             ' Both sides are lowercased here, so this last check ignores case. Checks A to C
             ' use IndexOf and so stay case-sensitive. Because the operator is And, the filter
             ' fails only when it matches neither layout.
             If My.Component.ApplicationManager.Application.Screen.ActiveDatasheet.Filter.Replace("[", "").Replace("]", "").ToLower() <> criteres.ToLower() And My.Component.ApplicationManager.Application.Screen.ActiveDatasheet.Filter.Replace("[", "").Replace("]", "").ToLower() <> criteres2.ToLower Then
-                result.Message = CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Html_Response_D")
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_D")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -506,11 +506,11 @@ Friend Class AU1x6113
         Try
             ' The recordset is opened on the table itself, so the counts reflect the stored
             ' rows whatever filter the datasheet shows.
-            rsOpen = My.Component.ApplicationManager.Application.CurrentDb.OpenRecordset(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.Dao.RecordsetTypeEnum.dbOpenSnapshot)
+            rsOpen = My.Component.ApplicationManager.Application.CurrentDb.OpenRecordset(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.Dao.RecordsetTypeEnum.dbOpenSnapshot)
 
             ' These searches use the Var_FieldVille and Var_FieldTitle keys, not the
             ' Var_Filter keys used in Test.
-            strSearchTown = "[" & CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_FieldVille") & "]='" & CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Ville") & "'"
+            strSearchTown = "[" & My.Component.Resources.AuResources.GetStringValue("Var_FieldVille") & "]='" & My.Component.Resources.AuResources.GetStringValue("Var_Ville") & "'"
             rsOpen.FindFirst(strSearchTown)
             ' The FindFirst and FindNext loop counts every matching row. When nothing matches,
             ' the count stays at 0.
@@ -519,7 +519,7 @@ Friend Class AU1x6113
                 rsOpen.FindNext(strSearchTown)
             Loop
 
-            strSearchTitle = "[" & CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_FieldTitle") & "]='" & CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_Title") & "'"
+            strSearchTitle = "[" & My.Component.Resources.AuResources.GetStringValue("Var_FieldTitle") & "]='" & My.Component.Resources.AuResources.GetStringValue("Var_Title") & "'"
             ' FindFirst starts again from the first record, so the position left by the town
             ' loop does not affect the title count.
             rsOpen.FindFirst(strSearchTitle)
@@ -532,10 +532,10 @@ Friend Class AU1x6113
             ' expected 3 titles and 5 towns against found 3 and 4 shows the warning dialog and
             ' asks for a restart. A non-numeric resource value makes CType throw, and that
             ' error is wrapped under the FindTownTitle number.
-            If CountTitle <> CType(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_CountTitle"), Integer) Or CountTown <> CType(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Var_CountVille"), Integer) Then
+            If CountTitle <> CType(My.Component.Resources.AuResources.GetStringValue("Var_CountTitle"), Integer) Or CountTown <> CType(My.Component.Resources.AuResources.GetStringValue("Var_CountVille"), Integer) Then
                 With MessageBoxContent
-                    .Message = CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("General_Message_D")
-                    .Title = CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("MessageBox_Title_Warning")
+                    .Message = My.Component.Resources.AuResources.GetStringValue("General_Message_D")
+                    .Title = My.Component.Resources.AuResources.GetStringValue("MessageBox_Title_Warning")
                     .Buttons = MessageBoxButtons.OK
                     .Icon = MessageBoxIcon.Exclamation
                 End With

@@ -137,7 +137,7 @@ Friend Class AU1x6405
             ' The destination name here must match the key used with Paths.Item below and in
             ' PreTest and TestComplete. Otherwise the database that gets opened and checked is not
             ' the one that was copied.
-            fileInfos = New Plugin.Base.Component.FileInfos(CType(My.Component.Resources.AuResources, Plugin.Base.V1.ResourceManager).GetStringValue("File_SourceName_1"), CType(My.Component.Resources.AuResources, Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            fileInfos = New Plugin.Base.Component.FileInfos(My.Component.Resources.AuResources.GetStringValue("File_SourceName_1"), My.Component.Resources.AuResources.GetStringValue("File_DestinationName_1"))
             folderInfos.FileInfosList.Add(fileInfos)
             Plugin.Base.Component.FileSystem.FileCopy(folderInfos, False)
 
@@ -184,11 +184,11 @@ Friend Class AU1x6405
             End If
 
             'open the report
-            My.Component.ApplicationManager.Application.DoCmd.SelectObject(Microsoft.Office.Interop.Access.AcObjectType.acReport, CType(My.Component.Resources.AuResources, Plugin.Base.V1.ResourceManager).GetStringValue("Var_Report"), True)
-            My.Component.ApplicationManager.Application.DoCmd.OpenReport(CType(My.Component.Resources.AuResources, Plugin.Base.V1.ResourceManager).GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcView.acViewDesign, , , Microsoft.Office.Interop.Access.AcWindowMode.acWindowNormal)
+            My.Component.ApplicationManager.Application.DoCmd.SelectObject(Microsoft.Office.Interop.Access.AcObjectType.acReport, My.Component.Resources.AuResources.GetStringValue("Var_Report"), True)
+            My.Component.ApplicationManager.Application.DoCmd.OpenReport(My.Component.Resources.AuResources.GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcView.acViewDesign, , , Microsoft.Office.Interop.Access.AcWindowMode.acWindowNormal)
 
             ' used to find the fields added to the table
-            initFieldTable = commonTools.getFields(CType(My.Component.Resources.AuResources, Plugin.Base.V1.ResourceManager).GetStringValue("Var_Table"), Tools.Common.paramField.name, True)
+            initFieldTable = commonTools.getFields(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Tools.Common.paramField.name, True)
 
             ' CommonTasks
             state = My.Component.InitComplete.FinalTasks()
@@ -241,27 +241,27 @@ Friend Class AU1x6405
             End If
 
             ' est ce que la table existe
-            state = My.Component.PreTest.isObjectExist(CType(My.Component.Resources.AuResources, Plugin.Base.V1.ResourceManager).GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
+            state = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
             If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state 'RETURN
             End If
             ' est ce que le report existe
-            state = My.Component.PreTest.isObjectExist(CType(My.Component.Resources.AuResources, Plugin.Base.V1.ResourceManager).GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcObjectType.acReport)
+            state = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcObjectType.acReport)
             If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state 'RETURN
             End If
 
             ' le report  est ouvert 
-            state = My.Component.PreTest.isObjectOpened(CType(My.Component.Resources.AuResources, Plugin.Base.V1.ResourceManager).GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcObjectType.acReport)
+            state = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcObjectType.acReport)
             If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state 'RETURN
             End If
 
             ' le report est activé 
-            state = My.Component.PreTest.isObjectActivated(CType(My.Component.Resources.AuResources, Plugin.Base.V1.ResourceManager).GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcObjectType.acReport)
+            state = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcObjectType.acReport)
             If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state 'RETURN
@@ -275,41 +275,41 @@ Friend Class AU1x6405
             End If
 
             ' Est-ce que le mode de la table est valide
-            state = My.Component.PreTest.IsValidMode(CType(My.Component.Resources.AuResources, Plugin.Base.V1.ResourceManager).GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
+            state = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
             If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state 'RETURN
             End If
 
             ' Est-ce que le mode du report est valide
-            state = My.Component.PreTest.IsValidMode(CType(My.Component.Resources.AuResources, Plugin.Base.V1.ResourceManager).GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcObjectType.acReport)
+            state = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcObjectType.acReport)
             If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state 'RETURN
             End If
 
-            state = My.Component.PreTest.SourceReportOK(CType(My.Component.Resources.AuResources, Plugin.Base.V1.ResourceManager).GetStringValue("Var_Report"), CType(My.Component.Resources.AuResources, Plugin.Base.V1.ResourceManager).GetStringValue("Var_Table"))
+            state = My.Component.PreTest.SourceReportOK(My.Component.Resources.AuResources.GetStringValue("Var_Report"), My.Component.Resources.AuResources.GetStringValue("Var_Table"))
             If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state 'RETURN
             End If
 
             ' on verifie que l'utilisateur n'a pas rajouté des sections
-            state = My.Component.PreTest.countSectionsReportOK(CType(My.Component.Resources.AuResources, Plugin.Base.V1.ResourceManager).GetStringValue("Var_Report"), 7)
+            state = My.Component.PreTest.countSectionsReportOK(My.Component.Resources.AuResources.GetStringValue("Var_Report"), 7)
             If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state 'RETURN
             End If
 
             ' On verifie que le footer existe toujours
-            state = My.Component.PreTest.isSectionReportExist(CType(My.Component.Resources.AuResources, Plugin.Base.V1.ResourceManager).GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcSection.acFooter)
+            state = My.Component.PreTest.isSectionReportExist(My.Component.Resources.AuResources.GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcSection.acFooter)
             If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state 'RETURN
             End If
 
             ' Verifie que les champs de la table existent toujours
-            state = My.Component.PreTest.FieldTableOK(CType(My.Component.Resources.AuResources, Plugin.Base.V1.ResourceManager).GetStringValue("Var_Table"), initFieldTable)
+            state = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("Var_Table"), initFieldTable)
             If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state 'RETURN
@@ -354,7 +354,7 @@ Friend Class AU1x6405
         Try
 
             ' controls a label containing the text asked
-            report = My.Component.ApplicationManager.Application.Reports.Item(CType(My.Component.Resources.AuResources, Plugin.Base.V1.ResourceManager).GetStringValue("Var_Report"))
+            report = My.Component.ApplicationManager.Application.Reports.Item(My.Component.Resources.AuResources.GetStringValue("Var_Report"))
             ' Reports.Item only finds reports that are open, so this relies on PreTest having
             ' confirmed the report is open and active. Only controls in the report header are
             ' scanned, and a matching label in any other section does not count.
@@ -364,7 +364,7 @@ Friend Class AU1x6405
                 ' extra spaces or extra words fails. The loop never exits early, because a text
                 ' box further along must still be detected after the label is found.
                 If commonTools.getControlType(CType(report, Microsoft.Office.Interop.Access._Report3).Section(Microsoft.Office.Interop.Access.AcSection.acHeader).Controls.Item(i)) = Microsoft.Office.Interop.Access.AcControlType.acLabel _
-                    AndAlso DirectCast(CType(report, Microsoft.Office.Interop.Access._Report3).Section(Microsoft.Office.Interop.Access.AcSection.acHeader).Controls.Item(i), Microsoft.Office.Interop.Access._Label).Caption.ToLower = CType(My.Component.Resources.AuResources, Plugin.Base.V1.ResourceManager).GetStringValue("Var_Text").ToLower Then
+                    AndAlso DirectCast(CType(report, Microsoft.Office.Interop.Access._Report3).Section(Microsoft.Office.Interop.Access.AcSection.acHeader).Controls.Item(i), Microsoft.Office.Interop.Access._Label).Caption.ToLower = My.Component.Resources.AuResources.GetStringValue("Var_Text").ToLower Then
                     trouveTexte = True
                 End If
                 If commonTools.getControlType(CType(report, Microsoft.Office.Interop.Access._Report3).Section(Microsoft.Office.Interop.Access.AcSection.acHeader).Controls.Item(i)) = Microsoft.Office.Interop.Access.AcControlType.acTextBox Then
@@ -377,7 +377,7 @@ Friend Class AU1x6405
             ' requested label and a text box still gets Html_Response_B. Swapping these two blocks
             ' would change which message the learner sees.
             If trouveTextBox Then
-                result.Message = CType(My.Component.Resources.AuResources, Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_B")
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -386,7 +386,7 @@ Friend Class AU1x6405
             ' failure case and the one above, the step still returns Ready and the score is left
             ' unset.
             If trouveTexte = False Then
-                result.Message = CType(My.Component.Resources.AuResources, Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_A")
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If

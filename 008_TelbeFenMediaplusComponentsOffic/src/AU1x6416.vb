@@ -161,7 +161,7 @@ Friend Class AU1x6416
             ' The key File_DestinationName_1 names the copy here. It is the same key passed to
             ' Paths.Item when opening the file below, in PreTest and in TestComplete, so all
             ' those steps must keep using one key.
-            fileInfos = New Client.Plugin.Base.Component.FileInfos(DirectCast(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_SourceName_1"), DirectCast(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            fileInfos = New Client.Plugin.Base.Component.FileInfos(My.Component.Resources.AuResources.GetStringValue("File_SourceName_1"), My.Component.Resources.AuResources.GetStringValue("File_DestinationName_1"))
             filesInfos.FileInfosList.Add(fileInfos)
 
             Client.Plugin.Base.Component.FileSystem.FileCopy(filesInfos, False)
@@ -217,12 +217,12 @@ Friend Class AU1x6416
             '****************************************************************************************************************
             '*                  PARAMETRES DE LANCEMENT DE L'UNITE 
             '**************************************************************************************************************** 
-            My.Component.ApplicationManager.Application.DoCmd.SelectObject(Microsoft.Office.Interop.Access.AcObjectType.acReport, DirectCast(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_Report"), True)
+            My.Component.ApplicationManager.Application.DoCmd.SelectObject(Microsoft.Office.Interop.Access.AcObjectType.acReport, My.Component.Resources.AuResources.GetStringValue("Var_Report"), True)
             ' Passing True to SelectObject selects the report in the database window before it
             ' is opened in design view.
-            My.Component.ApplicationManager.Application.DoCmd.OpenReport(DirectCast(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcView.acViewDesign)
+            My.Component.ApplicationManager.Application.DoCmd.OpenReport(My.Component.Resources.AuResources.GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcView.acViewDesign)
             'Récupérer la liste des champs et l'enrgistrer dans une liste globalle de l'unité active
-            initFieldTable = common.getFields(DirectCast(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_Table"), Tools.Common.paramField.name, True)
+            initFieldTable = common.getFields(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Tools.Common.paramField.name, True)
 
             '****************************************************************************************************************
             '*                      FIN POST INITIALISATION DE L'UNITE                                
@@ -285,13 +285,13 @@ Friend Class AU1x6416
             '****************************************************************************************************************
             '*                 VERIFIER QUE LES OBJETS STANDARD EST BIEN PRESENT
             '**************************************************************************************************************** 
-            result = My.Component.PreTest.isObjectExist(DirectCast(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
+            result = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
             If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
 
-            result = My.Component.PreTest.isObjectExist(DirectCast(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcObjectType.acReport)
+            result = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcObjectType.acReport)
             If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
@@ -300,7 +300,7 @@ Friend Class AU1x6416
             '****************************************************************************************************************
             '*      VERIFIER QUE LES OBJETS SONT OUVERTS ET ACTIVE                   
             '**************************************************************************************************************** 
-            result = My.Component.PreTest.isObjectOpened(DirectCast(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcObjectType.acReport)
+            result = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcObjectType.acReport)
             ' Test reads the report through the Reports collection, which only lists open
             ' reports. That makes this check a precondition for Test rather than a formality.
             If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
@@ -308,7 +308,7 @@ Friend Class AU1x6416
                 Return result
             End If
 
-            result = My.Component.PreTest.isObjectActivated(DirectCast(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcObjectType.acReport)
+            result = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcObjectType.acReport)
             If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
@@ -326,13 +326,13 @@ Friend Class AU1x6416
             '****************************************************************************************************************
             '*                 VERIFIER QUE LES OBJETS SONT EN MODE DEMANDE PAR L'UNITE ACTIVE                 
             '**************************************************************************************************************** 
-            result = My.Component.PreTest.IsValidMode(DirectCast(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
+            result = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
             If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
 
-            result = My.Component.PreTest.IsValidMode(DirectCast(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcObjectType.acReport)
+            result = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcObjectType.acReport)
             If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
@@ -342,14 +342,14 @@ Friend Class AU1x6416
             '*                 VERIFIER QUE LES OBJETS STANDARD SONT IDENTIQUE A CEUX CONTENU DANS L'OBJET ACCESS                   
             '**************************************************************************************************************** 
             'Vérifier que la propriété propriétées des objets sont OK
-            result = My.Component.PreTest.SourceReportOK(DirectCast(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_Report"), DirectCast(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_Table"))
+            result = My.Component.PreTest.SourceReportOK(My.Component.Resources.AuResources.GetStringValue("Var_Report"), My.Component.Resources.AuResources.GetStringValue("Var_Table"))
             If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
 
             'Test sur le Label
-            result = My.Component.PreTest.isSectionReportExist(DirectCast(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcSection.acHeader)
+            result = My.Component.PreTest.isSectionReportExist(My.Component.Resources.AuResources.GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcSection.acHeader)
             If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
@@ -358,20 +358,20 @@ Friend Class AU1x6416
             ' Test assigns this control to a Label variable. It therefore has to be confirmed
             ' here as an acLabel in the header section, and the section itself is checked just
             ' before.
-            result = My.Component.PreTest.isControlExist(DirectCast(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcSection.acHeader, DirectCast(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_LabelName"), Microsoft.Office.Interop.Access.AcControlType.acLabel)
+            result = My.Component.PreTest.isControlExist(My.Component.Resources.AuResources.GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcSection.acHeader, My.Component.Resources.AuResources.GetStringValue("Var_LabelName"), Microsoft.Office.Interop.Access.AcControlType.acLabel)
             If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
 
-            result = My.Component.PreTest.TextLabelOK(DirectCast(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_Report"), 1, DirectCast(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_LabelName"), DirectCast(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_LabelText"))
+            result = My.Component.PreTest.TextLabelOK(My.Component.Resources.AuResources.GetStringValue("Var_Report"), 1, My.Component.Resources.AuResources.GetStringValue("Var_LabelName"), My.Component.Resources.AuResources.GetStringValue("Var_LabelText"))
             If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
 
             'Verifier si les champs décris existent ou si ceux qui ne le doivent pas soientt présents
-            result = My.Component.PreTest.FieldTableOK(DirectCast(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_Table"), initFieldTable)
+            result = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("Var_Table"), initFieldTable)
             If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
@@ -423,20 +423,20 @@ Friend Class AU1x6416
         Try
 
             'Récupérer l'objet rapport
-            myReport = My.Component.ApplicationManager.Application.Reports.Item(DirectCast(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_Report"))
+            myReport = My.Component.ApplicationManager.Application.Reports.Item(My.Component.Resources.AuResources.GetStringValue("Var_Report"))
 
             'Récupérer la Section En-tête du Rapport
             mySection = myReport.Section(Microsoft.Office.Interop.Access.AcSection.acHeader)
 
             'Récupérer le CaptionLabel
-            myLabel = mySection.Controls.Item(DirectCast(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_LabelName"))
+            myLabel = mySection.Controls.Item(My.Component.Resources.AuResources.GetStringValue("Var_LabelName"))
 
 
             'Verifier que le label ne démarre pas par un espace
             If myLabel.Caption.StartsWith(" ") Then
                 ' Reached when the caption begins with a space character. Only that character
                 ' is checked, so a leading tab passes, and so does an empty caption.
-                result.Message = DirectCast(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_A")
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
                 Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -445,7 +445,7 @@ Friend Class AU1x6416
             If myLabel.TextAlign <> 2 Then
                 ' TextAlign 2 is centred in Access. The values 0 (general), 1 (left) and 3
                 ' (right) all lead to Html_Response_B.
-                result.Message = DirectCast(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_B")
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
                 Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If

@@ -145,7 +145,7 @@ Friend Class AU1x6418
             ' The resource key "File_DestinationName_1" is also the key Paths uses to find the
             ' copied file. The open below and the checks in later phases depend on the two
             ' matching.
-            fileInfo = New FileInfos(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("File_SourceName_1"), CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("File_DestinationName_1"))
+            fileInfo = New FileInfos(My.Component.Resources.AuResources.GetStringValue("File_SourceName_1"), My.Component.Resources.AuResources.GetStringValue("File_DestinationName_1"))
             folderInfo.FileInfosList.Add(fileInfo)
 
             ' The copy must finish before the database is opened from the working folder.
@@ -193,11 +193,11 @@ Friend Class AU1x6418
                 Return returnReadyState
             End If
             'selection et ouverture de l'état
-            My.Component.ApplicationManager.Application.DoCmd.SelectObject(AccessInterop.AcObjectType.acReport, CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Var_Report"), True)
-            My.Component.ApplicationManager.Application.DoCmd.OpenReport(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Var_Report"), AccessInterop.AcView.acViewDesign)
+            My.Component.ApplicationManager.Application.DoCmd.SelectObject(AccessInterop.AcObjectType.acReport, My.Component.Resources.AuResources.GetStringValue("Var_Report"), True)
+            My.Component.ApplicationManager.Application.DoCmd.OpenReport(My.Component.Resources.AuResources.GetStringValue("Var_Report"), AccessInterop.AcView.acViewDesign)
 
             'récupère la table des champs de la table
-            Me.initFieldTable = Me.common.getFields(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Var_Table"), Tools.Common.paramField.name, True)
+            Me.initFieldTable = Me.common.getFields(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Tools.Common.paramField.name, True)
 
 
             'Traitement final
@@ -255,28 +255,28 @@ Friend Class AU1x6418
             End If
 
             'vérifie que la table existe 
-            returnReadyState = My.Component.PreTest.isObjectExist(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Var_Table"), AccessInterop.AcObjectType.acTable)
+            returnReadyState = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Table"), AccessInterop.AcObjectType.acTable)
             If returnReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnReadyState
             End If
 
             'vérifie que l'état existe 
-            returnReadyState = My.Component.PreTest.isObjectExist(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Var_Report"), AccessInterop.AcObjectType.acReport)
+            returnReadyState = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Report"), AccessInterop.AcObjectType.acReport)
             If returnReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnReadyState
             End If
 
             'vérifie que l'état est fermé 
-            returnReadyState = My.Component.PreTest.isObjectOpened(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Var_Report"), AccessInterop.AcObjectType.acReport)
+            returnReadyState = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("Var_Report"), AccessInterop.AcObjectType.acReport)
             If returnReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnReadyState
             End If
 
             'vérifie que l'état n'est pas actif et affichage d'une msgbox
-            returnReadyState = My.Component.PreTest.isObjectActivated(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Var_Report"), AccessInterop.AcObjectType.acReport)
+            returnReadyState = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("Var_Report"), AccessInterop.AcObjectType.acReport)
             If returnReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnReadyState
@@ -290,42 +290,42 @@ Friend Class AU1x6418
             End If
 
             'vérifie que l'on est en mode changement pour la table
-            returnReadyState = My.Component.PreTest.IsValidMode(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Var_Table"), AccessInterop.AcObjectType.acTable)
+            returnReadyState = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Table"), AccessInterop.AcObjectType.acTable)
             If returnReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnReadyState
             End If
 
             'vérifie que l'on est en mode changement pour l'état
-            returnReadyState = My.Component.PreTest.IsValidMode(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Var_Report"), AccessInterop.AcObjectType.acReport)
+            returnReadyState = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Report"), AccessInterop.AcObjectType.acReport)
             If returnReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnReadyState
             End If
 
             'vérifie que l'état a la même source d'enregistrement que la table
-            returnReadyState = My.Component.PreTest.SourceReportOK(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Var_Report"), CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Var_Table"))
+            returnReadyState = My.Component.PreTest.SourceReportOK(My.Component.Resources.AuResources.GetStringValue("Var_Report"), My.Component.Resources.AuResources.GetStringValue("Var_Table"))
             If returnReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnReadyState
             End If
 
             'vérifie que la section Détail de l'état existe 
-            returnReadyState = My.Component.PreTest.isSectionReportExist(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Var_Report"), AccessInterop.AcSection.acDetail)
+            returnReadyState = My.Component.PreTest.isSectionReportExist(My.Component.Resources.AuResources.GetStringValue("Var_Report"), AccessInterop.AcSection.acDetail)
             If returnReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnReadyState
             End If
 
             'vérifie que le controle de l'état existe 
-            returnReadyState = My.Component.PreTest.isControlExist(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Var_Report"), AccessInterop.AcSection.acDetail, CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Var_ControlName"), AccessInterop.AcControlType.acTextBox)
+            returnReadyState = My.Component.PreTest.isControlExist(My.Component.Resources.AuResources.GetStringValue("Var_Report"), AccessInterop.AcSection.acDetail, My.Component.Resources.AuResources.GetStringValue("Var_ControlName"), AccessInterop.AcControlType.acTextBox)
             If returnReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnReadyState
             End If
 
             'vérifie que la liste des champs de la table existe 
-            returnReadyState = My.Component.PreTest.FieldTableOK(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Var_Table"), Me.initFieldTable)
+            returnReadyState = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Me.initFieldTable)
             If returnReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnReadyState
@@ -376,23 +376,23 @@ Friend Class AU1x6418
         Try
 
             'récupère la section dans l'état
-            report = My.Component.ApplicationManager.Application.Reports(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Var_Report"))
+            report = My.Component.ApplicationManager.Application.Reports(My.Component.Resources.AuResources.GetStringValue("Var_Report"))
             section = CType(report.Section(AccessInterop.AcSection.acDetail), AccessInterop.Section)
 
             'vérifie que l'on ai une mise en forme dans cette section
-            mytextbox = CType(section.Controls.Item(CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Var_ControlName")), AccessInterop.TextBox)
+            mytextbox = CType(section.Controls.Item(My.Component.Resources.AuResources.GetStringValue("Var_ControlName")), AccessInterop.TextBox)
             mycondition = mytextbox.FormatConditions
             ' With no rule, the method returns Ready with only a message. Score is never set
             ' on this path or on the B and C paths, so it keeps whatever the new Result holds.
             If mycondition.Count = 0 Then
-                result.Message = CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Html_Response_A")
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
                 Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             'vérifie qu'il ait bien une condition de mise en forme (operateur : supérieur ou égal (6), valeur : 1000, couleur : 13020235)
             If mycondition.Count > 1 Then
-                result.Message = CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Html_Response_B")
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
                 Return New ReadyState(ReadyState.EnuReadyState.Ok)
             ElseIf (mycondition.Item(0).Operator <> AccessInterop.AcFormatConditionOperator.acGreaterThanOrEqual) Or _
@@ -400,7 +400,7 @@ Friend Class AU1x6418
                 (mycondition.Item(0).ForeColor <> 13020235) Then
 
                 'condition complete KO
-                result.Message = CType(My.Component.Resources.AuResources, ResourceManager).GetStringValue("Html_Response_C")
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
                 Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If

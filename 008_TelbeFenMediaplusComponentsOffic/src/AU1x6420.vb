@@ -102,8 +102,8 @@ Friend Class AU1x6420
 			frs.SourceFolder = Paths.SourceFilePath
 			frs.DestinationFolder = Paths.WorkingFolder
 
-			fils = New Base.Component.FileInfos(CType(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue( _
-			"File_SourceName_1"), CType(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+			fils = New Base.Component.FileInfos(My.Component.Resources.AuResources.GetStringValue( _
+			"File_SourceName_1"), My.Component.Resources.AuResources.GetStringValue("File_DestinationName_1"))
 			frs.FileInfosList.Add(fils)
 			Base.Component.FileSystem.FileCopy(frs, False)
 
@@ -145,12 +145,12 @@ Friend Class AU1x6420
 			End If
 			' The report is selected in the navigation pane and then opened in design view, where
 			' the learner can select controls.
-			My.Component.ApplicationManager.Application.DoCmd.SelectObject(Microsoft.Office.Interop.Access.AcObjectType.acReport, CType(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Var_Report"), True)
-			My.Component.ApplicationManager.Application.DoCmd.OpenReport(CType(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcView.acViewDesign)
+			My.Component.ApplicationManager.Application.DoCmd.SelectObject(Microsoft.Office.Interop.Access.AcObjectType.acReport, My.Component.Resources.AuResources.GetStringValue("Var_Report"), True)
+			My.Component.ApplicationManager.Application.DoCmd.OpenReport(My.Component.Resources.AuResources.GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcView.acViewDesign)
 			' Field names of the table are captured right after the report is opened, before the
 			' learner acts. PreTest compares the table against this list, so InitComplete must run
 			' before PreTest.
-			initFieldTable = common.getFields(CType(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Var_Table"), Tools.Common.paramField.name, True)
+			initFieldTable = common.getFields(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Tools.Common.paramField.name, True)
 			ru = My.Component.InitComplete.FinalTasks()
 			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
@@ -199,13 +199,13 @@ Friend Class AU1x6420
 				Return ru
 			End If
 
-			ru = My.Component.PreTest.isObjectExist(CType(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
+			ru = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
 			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return ru
 			End If
 
-			ru = My.Component.PreTest.isObjectExist(CType(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcObjectType.acReport)
+			ru = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcObjectType.acReport)
 			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return ru
@@ -213,13 +213,13 @@ Friend Class AU1x6420
 
 			' Test reads the report through the Reports collection, which only holds open reports,
 			' so the report must be open and active at this point.
-			ru = My.Component.PreTest.isObjectOpened(CType(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcObjectType.acReport)
+			ru = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcObjectType.acReport)
 			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return ru
 			End If
 
-			ru = My.Component.PreTest.isObjectActivated(CType(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcObjectType.acReport)
+			ru = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcObjectType.acReport)
 			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return ru
@@ -232,26 +232,26 @@ Friend Class AU1x6420
 				Return ru
 			End If
 
-			ru = My.Component.PreTest.IsValidMode(CType(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
+			ru = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
 			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return ru
 			End If
 
-			ru = My.Component.PreTest.IsValidMode(CType(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcObjectType.acReport)
+			ru = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcObjectType.acReport)
 			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return ru
 			End If
 
-			ru = My.Component.PreTest.SourceReportOK(CType(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Var_Report"), CType(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Var_Table"))
+			ru = My.Component.PreTest.SourceReportOK(My.Component.Resources.AuResources.GetStringValue("Var_Report"), My.Component.Resources.AuResources.GetStringValue("Var_Table"))
 			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return ru
 			End If
 
 			' The section is checked first, because the control checks below look inside it.
-			ru = My.Component.PreTest.isSectionReportExist(CType(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcSection.acGroupLevel1Header)
+			ru = My.Component.PreTest.isSectionReportExist(My.Component.Resources.AuResources.GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcSection.acGroupLevel1Header)
 			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return ru
@@ -259,24 +259,24 @@ Friend Class AU1x6420
 			' The four label checks make sure the controls that Test looks up by name exist in the
 			' group level 1 header. Without them, the lookup in Test would fail with an exception
 			' instead of giving feedback.
-			ru = My.Component.PreTest.isControlExist(CType(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcSection.acGroupLevel1Header, CType(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Var_Label1Name"), Microsoft.Office.Interop.Access.AcControlType.acLabel)
+			ru = My.Component.PreTest.isControlExist(My.Component.Resources.AuResources.GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcSection.acGroupLevel1Header, My.Component.Resources.AuResources.GetStringValue("Var_Label1Name"), Microsoft.Office.Interop.Access.AcControlType.acLabel)
 			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return ru
 			End If
 
-			ru = My.Component.PreTest.isControlExist(CType(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcSection.acGroupLevel1Header, CType(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Var_Label2Name"), Microsoft.Office.Interop.Access.AcControlType.acLabel)
+			ru = My.Component.PreTest.isControlExist(My.Component.Resources.AuResources.GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcSection.acGroupLevel1Header, My.Component.Resources.AuResources.GetStringValue("Var_Label2Name"), Microsoft.Office.Interop.Access.AcControlType.acLabel)
 			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return ru
 			End If
 
-			ru = My.Component.PreTest.isControlExist(CType(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcSection.acGroupLevel1Header, CType(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Var_Label3Name"), Microsoft.Office.Interop.Access.AcControlType.acLabel)
+			ru = My.Component.PreTest.isControlExist(My.Component.Resources.AuResources.GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcSection.acGroupLevel1Header, My.Component.Resources.AuResources.GetStringValue("Var_Label3Name"), Microsoft.Office.Interop.Access.AcControlType.acLabel)
 			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return ru
 			End If
-			ru = My.Component.PreTest.isControlExist(CType(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcSection.acGroupLevel1Header, CType(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Var_Label4Name"), Microsoft.Office.Interop.Access.AcControlType.acLabel)
+			ru = My.Component.PreTest.isControlExist(My.Component.Resources.AuResources.GetStringValue("Var_Report"), Microsoft.Office.Interop.Access.AcSection.acGroupLevel1Header, My.Component.Resources.AuResources.GetStringValue("Var_Label4Name"), Microsoft.Office.Interop.Access.AcControlType.acLabel)
 			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return ru
@@ -285,7 +285,7 @@ Friend Class AU1x6420
 
 			'' --- VERIFICATION DES CHAMPS
 
-			ru = My.Component.PreTest.FieldTableOK(CType(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Var_Table"), initFieldTable)
+			ru = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("Var_Table"), initFieldTable)
 			If ru.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return ru
@@ -331,7 +331,7 @@ Friend Class AU1x6420
 		result = New Interfaces.AssignedUnit.Result
 		Tools.TraceHelp.DebutTrace(Me.GetType.ToString, "Test")
 		Try
-			appReport = My.Component.ApplicationManager.Application.Reports.Item(CType(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Var_Report"))
+			appReport = My.Component.ApplicationManager.Application.Reports.Item(My.Component.Resources.AuResources.GetStringValue("Var_Report"))
 			sectReport = appReport.Section(Microsoft.Office.Interop.Access.AcSection.acGroupLevel1Header)
 			Dim y As Integer
 			' Every selected control is counted, labels or not. The four flags only record which
@@ -342,16 +342,16 @@ Friend Class AU1x6420
 					If (TypeOf sectReport.Controls.Item(y) Is Microsoft.Office.Interop.Access.Label) Then
 						' Names are compared after ToLower on both sides, so a difference in case
 						' alone still counts as a match.
-						If CType(sectReport.Controls.Item(y), Microsoft.Office.Interop.Access.Label).Name.ToLower = CType(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Var_Label1Name").ToLower Then
+						If CType(sectReport.Controls.Item(y), Microsoft.Office.Interop.Access.Label).Name.ToLower = My.Component.Resources.AuResources.GetStringValue("Var_Label1Name").ToLower Then
 							label1 = True
 						End If
-						If CType(sectReport.Controls.Item(y), Microsoft.Office.Interop.Access.Label).Name.ToLower = CType(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Var_Label2Name").ToLower Then
+						If CType(sectReport.Controls.Item(y), Microsoft.Office.Interop.Access.Label).Name.ToLower = My.Component.Resources.AuResources.GetStringValue("Var_Label2Name").ToLower Then
 							label2 = True
 						End If
-						If CType(sectReport.Controls.Item(y), Microsoft.Office.Interop.Access.Label).Name.ToLower = CType(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Var_Label3Name").ToLower Then
+						If CType(sectReport.Controls.Item(y), Microsoft.Office.Interop.Access.Label).Name.ToLower = My.Component.Resources.AuResources.GetStringValue("Var_Label3Name").ToLower Then
 							label3 = True
 						End If
-						If CType(sectReport.Controls.Item(y), Microsoft.Office.Interop.Access.Label).Name.ToLower = CType(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Var_Label4Name").ToLower Then
+						If CType(sectReport.Controls.Item(y), Microsoft.Office.Interop.Access.Label).Name.ToLower = My.Component.Resources.AuResources.GetStringValue("Var_Label4Name").ToLower Then
 							label4 = True
 						End If
 					End If
@@ -364,7 +364,7 @@ Friend Class AU1x6420
 			' A missing label is reported before the count is checked. If a label is missing and
 			' extra controls are also selected, the learner gets Html_Response_A, not B.
 			If Not label1 Or Not label2 Or Not label3 Or Not label4 Then
-				result.Message = CType(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Html_Response_A")
+				result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
 				Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_A")
 				' A wrong answer still returns NecessaryElementAreReady. The outcome is carried by
 				' result.Message, and Score keeps its default.
@@ -374,7 +374,7 @@ Friend Class AU1x6420
 			' controls were selected too. Example: the four labels plus one text box gives i = 5,
 			' which leads to Html_Response_B.
 			If i <> 4 Then
-				result.Message = CType(My.Component.Resources.AuResources, Base.V1.ResourceManager).GetStringValue("Html_Response_B")
+				result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
 				Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_B")
 				Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 			Else

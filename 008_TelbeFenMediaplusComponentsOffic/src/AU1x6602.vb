@@ -117,7 +117,7 @@ Friend Class AU1x6602
             workFolderInfos.SourceFolder = Paths.SourceFilePath
             workFolderInfos.DestinationFolder = Paths.WorkingFolder
 
-            workFileInfos = New TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileInfos((CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("File_SourceName_1")), (CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("File_DestinationName_1")))
+            workFileInfos = New TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileInfos((My.Component.Resources.AuResources.GetStringValue("File_SourceName_1")), (My.Component.Resources.AuResources.GetStringValue("File_DestinationName_1")))
             workFolderInfos.FileInfosList.Add(workFileInfos)
 
             ' The copy must precede OpenCurrentDatabase, which opens the destination copy and
@@ -170,15 +170,15 @@ Friend Class AU1x6602
             End If
 
             'Ouverture du Query
-            My.Component.ApplicationManager.Application.DoCmd.SelectObject(AcObjectType.acQuery, (CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("var_queryClients_Name")), True)
+            My.Component.ApplicationManager.Application.DoCmd.SelectObject(AcObjectType.acQuery, (My.Component.Resources.AuResources.GetStringValue("var_queryClients_Name")), True)
             ' Snapshot of the client table's field names, taken before the student can touch
             ' anything. PreTest hands it to FieldTableOK to check that the table's fields are
             ' unchanged. It is filled only here, so PreTest relies on InitComplete having run
             ' first; otherwise it compares against an empty list.
-            initFieldTable = Me.common.getFields((CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("var_tableClients_Name")), Tools.Common.paramField.name, True)
+            initFieldTable = Me.common.getFields((My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name")), Tools.Common.paramField.name, True)
             ' The query opens in Design view for editing. That is the state the student works in
             ' and the state PreTest checks.
-            My.Component.ApplicationManager.Application.DoCmd.OpenQuery((CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("var_queryClients_Name")), AcView.acViewDesign, AcOpenDataMode.acEdit)
+            My.Component.ApplicationManager.Application.DoCmd.OpenQuery((My.Component.Resources.AuResources.GetStringValue("var_queryClients_Name")), AcView.acViewDesign, AcOpenDataMode.acEdit)
 
             tempReadyState = My.Component.InitComplete.FinalTasks()
             If tempReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
@@ -235,25 +235,25 @@ Friend Class AU1x6602
                 Return tempReadyState
             End If
 
-            tempReadyState = My.Component.PreTest.isObjectExist(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("var_tableClients_Name"), AcObjectType.acTable)
+            tempReadyState = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), AcObjectType.acTable)
             If tempReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return tempReadyState
             End If
 
-            tempReadyState = My.Component.PreTest.isObjectExist(CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("var_queryClients_Name"), AcObjectType.acQuery)
+            tempReadyState = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("var_queryClients_Name"), AcObjectType.acQuery)
             If tempReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return tempReadyState
             End If
 
-            tempReadyState = My.Component.PreTest.isObjectOpened((CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("var_queryClients_Name")), AcObjectType.acQuery)
+            tempReadyState = My.Component.PreTest.isObjectOpened((My.Component.Resources.AuResources.GetStringValue("var_queryClients_Name")), AcObjectType.acQuery)
             If tempReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return tempReadyState
             End If
 
-            tempReadyState = My.Component.PreTest.isObjectActivated((CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("var_queryClients_Name")), AcObjectType.acQuery)
+            tempReadyState = My.Component.PreTest.isObjectActivated((My.Component.Resources.AuResources.GetStringValue("var_queryClients_Name")), AcObjectType.acQuery)
             If tempReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return tempReadyState
@@ -265,13 +265,13 @@ Friend Class AU1x6602
                 Return tempReadyState
             End If
 
-            tempReadyState = My.Component.PreTest.IsValidMode((CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("var_tableClients_Name")), AcObjectType.acTable)
+            tempReadyState = My.Component.PreTest.IsValidMode((My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name")), AcObjectType.acTable)
             If tempReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return tempReadyState
             End If
 
-            tempReadyState = My.Component.PreTest.IsValidMode((CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("var_queryClients_Name")), AcObjectType.acQuery)
+            tempReadyState = My.Component.PreTest.IsValidMode((My.Component.Resources.AuResources.GetStringValue("var_queryClients_Name")), AcObjectType.acQuery)
             If tempReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return tempReadyState
@@ -279,21 +279,21 @@ Friend Class AU1x6602
 
             ' The student must edit the query and keep it a select query; any other query type
             ' stops grading here.
-            tempReadyState = My.Component.PreTest.TypeQueryOK((CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("var_queryClients_Name")), QueryDefTypeEnum.dbQSelect)
+            tempReadyState = My.Component.PreTest.TypeQueryOK((My.Component.Resources.AuResources.GetStringValue("var_queryClients_Name")), QueryDefTypeEnum.dbQSelect)
             If tempReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return tempReadyState
             End If
 
             ' The query must still draw from the client table.
-            tempReadyState = My.Component.PreTest.SourceQueryOK((CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("var_queryClients_Name")), (CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("var_tableClients_Name")))
+            tempReadyState = My.Component.PreTest.SourceQueryOK((My.Component.Resources.AuResources.GetStringValue("var_queryClients_Name")), (My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name")))
             If tempReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return tempReadyState
             End If
 
             ' Compares the table's current fields with the list captured in InitComplete.
-            tempReadyState = My.Component.PreTest.FieldTableOK((CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("var_tableClients_Name")), initFieldTable)
+            tempReadyState = My.Component.PreTest.FieldTableOK((My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name")), initFieldTable)
             If tempReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return tempReadyState
@@ -340,7 +340,7 @@ Friend Class AU1x6602
         Try
             ' PreTest has already checked that this query exists and is a select query on the
             ' client table. If the lookup fails here anyway, the error is wrapped as a Test error.
-            Dim dll As QueryDef = My.Component.ApplicationManager.Application.CurrentDb.QueryDefs((CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("var_queryClients_Name")))
+            Dim dll As QueryDef = My.Component.ApplicationManager.Application.CurrentDb.QueryDefs((My.Component.Resources.AuResources.GetStringValue("var_queryClients_Name")))
             ' For a QueryDef, Fields holds the query's output columns, not the fields of the
             ' source table.
             Dim countField As Integer = dll.Fields.Count
@@ -350,15 +350,15 @@ Friend Class AU1x6602
             If countField <> 5 Then
                 ' The "#1" placeholder receives the actual count. For example, a query left with 6
                 ' fields yields a message showing 6.
-                result.Message = (CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Html_Response_B")).Replace("#1", countField.ToString())
+                result.Message = (My.Component.Resources.AuResources.GetStringValue("Html_Response_B")).Replace("#1", countField.ToString())
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
                 ' The step reports Ok even though the answer is wrong. ReadyState says whether
                 ' grading ran, and the score, left unset here, carries the grade.
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
-            If myQuery.findField(dll, (CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("var_fieldAddress_Name"))) Then
-                result.Message = (CType(My.Component.Resources.AuResources, V1.ResourceManager).GetStringValue("Html_Response_A"))
+            If myQuery.findField(dll, (My.Component.Resources.AuResources.GetStringValue("var_fieldAddress_Name"))) Then
+                result.Message = (My.Component.Resources.AuResources.GetStringValue("Html_Response_A"))
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If

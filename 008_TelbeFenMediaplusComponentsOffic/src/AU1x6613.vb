@@ -127,8 +127,8 @@ Friend Class AU1x6613
 
             ' The source and destination names come from resources. The destination key is the
             ' same one used to open and later close the copy through Paths.
-            infosFile = New FrameWork.Component.FileInfos(CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_SourceName_1"),
-                CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            infosFile = New FrameWork.Component.FileInfos(My.Component.Resources.AuResources.GetStringValue("File_SourceName_1"),
+                My.Component.Resources.AuResources.GetStringValue("File_DestinationName_1"))
             infosFiles.FileInfosList.Add(infosFile)
             FrameWork.Component.FileSystem.FileCopy(infosFiles)
 
@@ -177,12 +177,12 @@ Friend Class AU1x6613
 
             ' This selects the query named by var_QuerySelect in the navigation pane so it is
             ' highlighted when the learner starts.
-            My.Component.ApplicationManager.Application.DoCmd.SelectObject(Microsoft.Office.Interop.Access.AcObjectType.acQuery, CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_QuerySelect"), True)
+            My.Component.ApplicationManager.Application.DoCmd.SelectObject(Microsoft.Office.Interop.Access.AcObjectType.acQuery, My.Component.Resources.AuResources.GetStringValue("var_QuerySelect"), True)
             ' These are snapshots of the field names of both tables, taken right after the
             ' exercise opens. PreTest compares the tables against them, so PreTest must run after
             ' InitComplete on this same instance.
-            initFieldClientsTable = commonTool.getFields(CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_tableClients_Name"), Tools.Common.paramField.name, True)
-            initFieldCommandesTable = commonTool.getFields(CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_tableCommandes_Name"), Tools.Common.paramField.name, True)
+            initFieldClientsTable = commonTool.getFields(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), Tools.Common.paramField.name, True)
+            initFieldCommandesTable = commonTool.getFields(My.Component.Resources.AuResources.GetStringValue("var_tableCommandes_Name"), Tools.Common.paramField.name, True)
 
             auState = My.Component.InitComplete.FinalTasks()
             If auState.ReadyState <> FrameWork.AssignedUnit.ReadyState.EnuReadyState.Ok Then
@@ -235,13 +235,13 @@ Friend Class AU1x6613
                 Return auState
             End If
 
-            auState = My.Component.PreTest.isObjectExist(CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_tableClients_Name"))
+            auState = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"))
             If auState.ReadyState <> FrameWork.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return auState
             End If
 
-            auState = My.Component.PreTest.isObjectExist(CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_tableCommandes_Name"))
+            auState = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("var_tableCommandes_Name"))
             If auState.ReadyState <> FrameWork.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return auState
@@ -253,13 +253,13 @@ Friend Class AU1x6613
                 Return auState
             End If
 
-            auState = My.Component.PreTest.IsValidMode(CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_tableClients_Name"))
+            auState = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"))
             If auState.ReadyState <> FrameWork.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return auState
             End If
 
-            auState = My.Component.PreTest.IsValidMode(CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_tableCommandes_Name"))
+            auState = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("var_tableCommandes_Name"))
             If auState.ReadyState <> FrameWork.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return auState
@@ -267,13 +267,13 @@ Friend Class AU1x6613
 
             ' A learner who renamed, added or removed a field in either table is stopped here
             ' before grading.
-            auState = My.Component.PreTest.FieldTableOK(CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_tableClients_Name"), initFieldClientsTable)
+            auState = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), initFieldClientsTable)
             If auState.ReadyState <> FrameWork.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return auState
             End If
 
-            auState = My.Component.PreTest.FieldTableOK(CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_tableCommandes_Name"), initFieldCommandesTable)
+            auState = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("var_tableCommandes_Name"), initFieldCommandesTable)
             If auState.ReadyState <> FrameWork.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return auState
@@ -330,7 +330,7 @@ Friend Class AU1x6613
             ' Both paths return readyOk, because a wrong answer is a completed grading and not a
             ' failure. Score is never set on these paths.
             If listeQuery.Count = 0 Then
-                result.Message = CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_A")
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
                 Return New FrameWork.AssignedUnit.ReadyState(FrameWork.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -342,16 +342,16 @@ Friend Class AU1x6613
                 ' table and the second the orders table, so the same two tables in the other order
                 ' fail. A query touching a third table also fails.
                 If listeTables.Count = 2 Then
-                    If listeTables(0).ToLower = CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_tableClients_Name").ToLower And _
-                        listeTables(1).ToLower = CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_tableCommandes_Name").ToLower Then
+                    If listeTables(0).ToLower = My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name").ToLower And _
+                        listeTables(1).ToLower = My.Component.Resources.AuResources.GetStringValue("var_tableCommandes_Name").ToLower Then
                         ' Replace drops every "where " in the condition, not only the leading
                         ' keyword. For example, "WHERE Commandes.CodeCli Is Null" becomes
                         ' "commandes.codecli is null" before the substring tests below.
                         Dim sc = queryTool.formatSQLString(queryTool.getSQLCondition(q), False, False).ToLower.Replace("where ", "")
                         ' Matching is by substring on the lowercased condition. Extra conditions
                         ' joined with AND or OR around "is null" are still accepted.
-                        If sc.Contains(CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_fieldCodeCli_Name").ToLower & " is null") Or _
-                           sc.Contains(CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_tableCommandes_Name").ToLower & "." & CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("var_fieldCodeCli_Name").ToLower & " is null") Then
+                        If sc.Contains(My.Component.Resources.AuResources.GetStringValue("var_fieldCodeCli_Name").ToLower & " is null") Or _
+                           sc.Contains(My.Component.Resources.AuResources.GetStringValue("var_tableCommandes_Name").ToLower & "." & My.Component.Resources.AuResources.GetStringValue("var_fieldCodeCli_Name").ToLower & " is null") Then
                             isOK = True
                             ' The first qualifying query is enough. Any other left-join queries in
                             ' the database are not examined further.
@@ -362,7 +362,7 @@ Friend Class AU1x6613
             Next
 
             If isOK = False Then
-                result.Message = CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_B")
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
                 Return New FrameWork.AssignedUnit.ReadyState(FrameWork.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If

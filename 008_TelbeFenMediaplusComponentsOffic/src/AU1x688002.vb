@@ -90,7 +90,7 @@ Friend Class AU1x688002
             ' Page URL = base animated-units URI + exercise reference + container file name,
             ' all read from resources. Init builds the same URL, so both places must change
             ' together.
-            Dim referencedHtmlFile As String = common.CombineUrl(CType(Paths, Client.Plugin.Interfaces.V1.Component.Paths).BaseAnimatedAusUri, CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_AnimComp_Reference"), CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("HtmlContainer_FileName"))
+            Dim referencedHtmlFile As String = common.CombineUrl(CType(Paths, Client.Plugin.Interfaces.V1.Component.Paths).BaseAnimatedAusUri, My.Component.Resources.AuResources.GetStringValue("Var_AnimComp_Reference"), My.Component.Resources.AuResources.GetStringValue("HtmlContainer_FileName"))
             returnValue = My.Component.PreInit.IsHtmlFileExist(referencedHtmlFile)
             If returnValue.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then Return returnValue
             ' The HTML container is created only after the page was found. Init, Test and
@@ -122,7 +122,7 @@ Friend Class AU1x688002
             Try
                 ' Loads into the container created in PreInit the same page whose existence
                 ' PreInit checked.
-                My.Component.ApplicationManager.HtmlContainer.SetContentPath(common.CombineUrl(CType(Paths, Client.Plugin.Interfaces.V1.Component.Paths).BaseAnimatedAusUri, CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_AnimComp_Reference"), CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("HtmlContainer_FileName")))
+                My.Component.ApplicationManager.HtmlContainer.SetContentPath(common.CombineUrl(CType(Paths, Client.Plugin.Interfaces.V1.Component.Paths).BaseAnimatedAusUri, My.Component.Resources.AuResources.GetStringValue("Var_AnimComp_Reference"), My.Component.Resources.AuResources.GetStringValue("HtmlContainer_FileName")))
             Catch ex As WindowsApplicationException
                 TraceHelp.FinTrace(Me.GetType.ToString(), "Init")
                 Throw
@@ -192,9 +192,9 @@ Friend Class AU1x688002
             ' Score is only ever 0 or 100, so the message follows it: the response hint on 0,
             ' the well-done text otherwise.
             If result.Score = 0 Then
-                result.Message = CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetBaseStringValue("Html_Response_A_AnimComp")
+                result.Message = My.Component.Resources.AuResources.GetBaseStringValue("Html_Response_A_AnimComp")
             Else
-                result.Message = CType(My.Component.Resources.AuResources, Client.Plugin.Base.V1.ResourceManager).GetBaseStringValue("Html_WellDone_AnimComp")
+                result.Message = My.Component.Resources.AuResources.GetBaseStringValue("Html_WellDone_AnimComp")
             End If
         Catch ex As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString(), "Test")

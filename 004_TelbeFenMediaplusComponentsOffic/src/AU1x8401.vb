@@ -137,7 +137,7 @@ Friend Class AU1x8401
         TraceHelp.DebutTrace(Me.GetType.ToString, "Init")
 
         ' Declared outside the Try so that Finally can clear it on every exit.
-        Dim Soc64File As FileInfos
+        Dim myFileInfos As FileInfos
 
         Try
 
@@ -153,17 +153,17 @@ Friend Class AU1x8401
                 Return oReadyState
             End If
 
-            Dim soc64It As New FolderInfos
-            soc64It.SourceFolder = Paths.SourceFilePath
-            soc64It.DestinationFolder = Paths.WorkingFolder
+            Dim myFolderInfos As New FolderInfos
+            myFolderInfos.SourceFolder = Paths.SourceFilePath
+            myFolderInfos.DestinationFolder = Paths.WorkingFolder
             ' The key File_DestinationName_1 names the copied file here and is reused to open
             ' it, to check that it is open in PreTest, and to close it in TestComplete.
             ' Renaming it in one place breaks the others.
-            Soc64File = New FileInfos(My.Component.Resources.AuResources.GetStringValue("File_SourceName_1"), My.Component.Resources.AuResources.GetStringValue("File_DestinationName_1"))
-            soc64It.FileInfosList.Add(Soc64File)
+            myFileInfos = New FileInfos(My.Component.Resources.AuResources.GetStringValue("File_SourceName_1"), My.Component.Resources.AuResources.GetStringValue("File_DestinationName_1"))
+            myFolderInfos.FileInfosList.Add(myFileInfos)
             ' The file is copied before OpenCurrentDatabase, which opens the file named by the
             ' destination key.
-            TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileSystem.FileCopy(soc64It, False)
+            TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileSystem.FileCopy(myFolderInfos, False)
 
             'open working file
             My.Component.ApplicationManager.Application.OpenCurrentDatabase(Paths.Item("File_DestinationName_1"))
@@ -183,7 +183,7 @@ Friend Class AU1x8401
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
             Throw we
         Finally
-            Soc64File = Nothing
+            myFileInfos = Nothing
         End Try
 
         'Trace.Debug

@@ -144,16 +144,16 @@ Friend Class AU1x8108
                 Return iReadyState
             End If
 
-            Dim foFolder3 As FolderInfos = New FolderInfos()
+            Dim foFolder As FolderInfos = New FolderInfos()
 
-            foFolder3.SourceFolder = Me.Paths.SourceFilePath
-            foFolder3.DestinationFolder = Me.Paths.WorkingFolder
+            foFolder.SourceFolder = Me.Paths.SourceFilePath
+            foFolder.DestinationFolder = Me.Paths.WorkingFolder
 
             fiFileOk = New FileInfos(My.Component.Resources.AuResources.GetStringValue("File_SourceName_1"), My.Component.Resources.AuResources.GetStringValue("File_DestinationName_1"))
 
-            foFolder3.FileInfosList.Add(fiFileOk)
+            foFolder.FileInfosList.Add(fiFileOk)
 
-            Client.Plugin.Base.Component.FileSystem.FileCopy(foFolder3, False)
+            Client.Plugin.Base.Component.FileSystem.FileCopy(foFolder, False)
 
             ' Opens the copy in the working folder, never the source file, with no exclusive
             ' access and an empty password.

@@ -53,7 +53,7 @@ Namespace My.Component
         ''' </summary>
         Friend Shared Sub RestoreParamUser(ByVal userParameters As UserParameters)
 
-            Dim klyTools As Microsoft.Win32.RegistryKey = Nothing
+            Dim toolbarsKey As Microsoft.Win32.RegistryKey = Nothing
 
             Dim brTrustCenter As New Tools.Common()
 
@@ -69,18 +69,18 @@ Namespace My.Component
                     If userParameters.ShowToolTips IsNot Nothing Then
 
                         'ouvre la clé dans la base de registre
-                        klyTools = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\16.0\Common\Toolbars", True)
+                        toolbarsKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\16.0\Common\Toolbars", True)
 
                         ' ScreenTipScheme is only rewritten when the key opens and the value
                         ' already exists, always as a DWord.
-                        If klyTools IsNot Nothing Then
+                        If toolbarsKey IsNot Nothing Then
                             'vérifie s'il y a une valeur pour le screentips
-                            If klyTools.GetValue("ScreenTipScheme") IsNot Nothing Then
+                            If toolbarsKey.GetValue("ScreenTipScheme") IsNot Nothing Then
                                 'réécrit dans la base de registre la valeur originale du screentips
-                                klyTools.SetValue("ScreenTipScheme", userParameters.ShowToolTips, Microsoft.Win32.RegistryValueKind.DWord)
+                                toolbarsKey.SetValue("ScreenTipScheme", userParameters.ShowToolTips, Microsoft.Win32.RegistryValueKind.DWord)
                             End If
                             'ferme la clé
-                            klyTools.Close()
+                            toolbarsKey.Close()
                         End If
 
                     End If
@@ -90,7 +90,7 @@ Namespace My.Component
 
                 End If
 
-            Catch bnip As WindowsApplicationException
+            Catch wae As WindowsApplicationException
 
                 ' An exception already wrapped by this layer is rethrown unchanged; each exit path
                 ' closes the trace opened by DebutTrace.

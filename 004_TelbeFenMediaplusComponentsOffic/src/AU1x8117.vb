@@ -153,7 +153,7 @@ Friend Class AU1x8117
             My.Component.PreInit.FinalTasks(userParameters)
 
 
-        Catch excAdwan As WindowsApplicationException
+        Catch wae As WindowsApplicationException
 
             ' Ecrire dans la trace une information indiquant la sortie de la méthode
             FinTrace(Me.GetType().ToString(), "PreInit")
@@ -255,7 +255,7 @@ Friend Class AU1x8117
             My.Component.Init.FinalTasks()
 
 
-        Catch excAdwan As WindowsApplicationException
+        Catch wae As WindowsApplicationException
 
             ' Ecrire dans la trace une information indiquant la sortie de la méthode
             FinTrace(Me.GetType().ToString(), "Init")
@@ -341,7 +341,7 @@ Friend Class AU1x8117
                 Return result
             End If
 
-        Catch excAdwan As WindowsApplicationException
+        Catch wae As WindowsApplicationException
 
             ' Ecrire dans la trace une information indiquant la sortie de la méthode
             FinTrace(Me.GetType().ToString(), "InitComplete")
@@ -451,7 +451,7 @@ Friend Class AU1x8117
                 Return result
             End If
 
-        Catch excAdwan As WindowsApplicationException
+        Catch wae As WindowsApplicationException
 
             ' Ecrire dans la trace une information indiquant la sortie de la méthode
             FinTrace(Me.GetType().ToString(), "PreTest")
@@ -534,7 +534,7 @@ Friend Class AU1x8117
 
             ' _____________________________________________________________________________________________________________________________
 
-        Catch excAdwan As WindowsApplicationException
+        Catch wae As WindowsApplicationException
 
             ' Ecrire dans la trace une information indiquant la sortie de la méthode
             FinTrace(Me.GetType().ToString(), "Test")
@@ -660,7 +660,7 @@ Friend Class AU1x8117
             ' -> tâches finales
             My.Component.TestComplete.finalTasks(Paths.WorkingFolder)
 
-        Catch excAdwan As WindowsApplicationException
+        Catch wae As WindowsApplicationException
 
             ' Ecrire dans la trace une information indiquant la sortie de la méthode
             FinTrace(Me.GetType().ToString(), "TestComplete")

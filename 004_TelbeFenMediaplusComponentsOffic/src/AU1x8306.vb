@@ -83,10 +83,10 @@ Friend Class AU1x8306
         Catch ex As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
             Throw
-        Catch generatedExceptionName As Exception
+        Catch ex As Exception
             ' A WindowsApplicationException is rethrown as it is. Anything else is wrapped
             ' with this phase's error number, keeping the original as the inner exception.
-            Dim bex As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType().ToString(), generatedExceptionName)
+            Dim bex As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType().ToString(), ex)
             bex.ErrorNumber = enuExceptionNumber.AU1x8306_preinit_error
             Trace.TraceError("Error : " + bex.ToString())
             TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
@@ -136,8 +136,8 @@ Friend Class AU1x8306
         Catch ex As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
             Throw
-        Catch generatedExceptionName As Exception
-            Dim bex As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString(), generatedExceptionName)
+        Catch ex As Exception
+            Dim bex As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString(), ex)
             bex.ErrorNumber = enuExceptionNumber.AU1x8306_init_error
             Trace.TraceError("Error : " + bex.ToString())
             TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
@@ -222,8 +222,8 @@ Friend Class AU1x8306
         Catch ex As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
             Throw
-        Catch generatedExceptionName As Exception
-            Dim bex As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString(), generatedExceptionName)
+        Catch ex As Exception
+            Dim bex As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString(), ex)
             bex.ErrorNumber = enuExceptionNumber.AU1x8306_initcomplete_error
             Trace.TraceError("Error : " + bex.ToString())
             TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
@@ -387,8 +387,8 @@ Friend Class AU1x8306
         Catch ex As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
             Throw
-        Catch generatedExceptionName As Exception
-            Dim bex As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType().ToString(), generatedExceptionName)
+        Catch ex As Exception
+            Dim bex As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType().ToString(), ex)
             bex.ErrorNumber = enuExceptionNumber.AU1x8306_pretest_error
             Trace.TraceError("Error : " + bex.ToString())
             TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
@@ -462,8 +462,8 @@ Friend Class AU1x8306
         Catch ex As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "Test")
             Throw
-        Catch generatedExceptionName As Exception
-            Dim bex As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType().ToString(), generatedExceptionName)
+        Catch ex As Exception
+            Dim bex As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType().ToString(), ex)
             bex.ErrorNumber = enuExceptionNumber.AU1x8306_test_error
             Trace.TraceError("Error : " + bex.ToString())
             TraceHelp.FinTrace(Me.GetType().ToString(), "Test")
@@ -524,8 +524,8 @@ Friend Class AU1x8306
         Catch ex As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
             Throw
-        Catch generatedExceptionName As Exception
-            Dim bex As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType().ToString(), generatedExceptionName)
+        Catch ex As Exception
+            Dim bex As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType().ToString(), ex)
             bex.ErrorNumber = enuExceptionNumber.AU1x8306_testcomplete_error
             Trace.TraceError("Error : " + bex.ToString())
             TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
@@ -584,10 +584,10 @@ Friend Class AU1x8306
         Catch ex As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "ControlFormOK306")
             Throw
-        Catch generatedExceptionName As Exception
+        Catch ex As Exception
             ' Unlike the phases, the helpers do not write the wrapped error with
             ' Trace.TraceError before throwing it.
-            Dim bex As New WindowsApplicationException("Une erreur est survenue durant l'appel de la méthode commune ControlFormOK306 de pré-test d'une AU", generatedExceptionName)
+            Dim bex As New WindowsApplicationException("Une erreur est survenue durant l'appel de la méthode commune ControlFormOK306 de pré-test d'une AU", ex)
             bex.ErrorNumber = enuExceptionNumber.AU1x8306_controlformok306_error
             TraceHelp.FinTrace(Me.GetType().ToString(), "ControlFormOK306")
             Throw bex
@@ -670,8 +670,8 @@ Friend Class AU1x8306
         Catch ex As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "SourceSubFormOK")
             Throw
-        Catch generatedExceptionName As Exception
-            Dim bex As New WindowsApplicationException("Une erreur est survenue durant l'appel de la méthode commune SourceSubFormOK de pré-test d'une AU", generatedExceptionName)
+        Catch ex As Exception
+            Dim bex As New WindowsApplicationException("Une erreur est survenue durant l'appel de la méthode commune SourceSubFormOK de pré-test d'une AU", ex)
             bex.ErrorNumber = enuExceptionNumber.AU1x8306_sourcesubformok_error
             TraceHelp.FinTrace(Me.GetType().ToString(), "SourceSubFormOK")
             Throw bex
@@ -790,8 +790,8 @@ Friend Class AU1x8306
         Catch ex As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "ControlSubFormOK")
             Throw
-        Catch generatedExceptionName As Exception
-            Dim bex As New WindowsApplicationException("Une erreur est survenue durant l'appel de la méthode commune ControlSubFormOK de pré-test d'une AU", generatedExceptionName)
+        Catch ex As Exception
+            Dim bex As New WindowsApplicationException("Une erreur est survenue durant l'appel de la méthode commune ControlSubFormOK de pré-test d'une AU", ex)
             bex.ErrorNumber = enuExceptionNumber.AU1x8306_controlsubformok_error
             TraceHelp.FinTrace(Me.GetType().ToString(), "ControlSubFormOK")
             Throw bex

@@ -122,12 +122,12 @@ Friend Class AU1x8407
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
             Throw
         Catch ex As System.Exception
-            Dim backswapException As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
+            Dim e As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
             '{asterix}_{lot}_{action}_{erreur}_{libelle}
-            backswapException.ErrorNumber = enuExceptionNumber.AU1x8407_preinit_error
-            Trace.TraceError("Error : " & backswapException.ToString)
+            e.ErrorNumber = enuExceptionNumber.AU1x8407_preinit_error
+            Trace.TraceError("Error : " & e.ToString)
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
-            Throw backswapException
+            Throw e
         End Try
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
 #End Region

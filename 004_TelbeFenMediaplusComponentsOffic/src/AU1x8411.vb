@@ -117,12 +117,12 @@ Friend Class AU1x8411
             ' par le AU_Container.de ce fait un message personnalisé s'affiche.
             Throw
         Catch ex As Exception
-            Dim weaex2 As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
-            weaex2.ErrorNumber = CType(enuExceptionNumber.AU1x8411_preinit_error, Integer)
-            Trace.TraceError("Error : " & weaex2.ToString)
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
+            wae.ErrorNumber = CType(enuExceptionNumber.AU1x8411_preinit_error, Integer)
+            Trace.TraceError("Error : " & wae.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
 
-            Throw weaex2
+            Throw wae
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
         ' After a successful run, the returned state comes from the base class, not from
@@ -177,12 +177,12 @@ Friend Class AU1x8411
             ' par le AU_Container. De ce fait un message personnalisé s'affiche.
             Throw
         Catch ex As Exception
-            Dim weaex2 As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            weaex2.ErrorNumber = CType(enuExceptionNumber.AU1x8411_init_error, Integer)
-            Trace.TraceError("Error : " & weaex2.ToString)
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            wae.ErrorNumber = CType(enuExceptionNumber.AU1x8411_init_error, Integer)
+            Trace.TraceError("Error : " & wae.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
 
-            Throw weaex2
+            Throw wae
         Finally
             ' sourceFileInfos is declared outside the Try so it can be cleared here on every
             ' path.
@@ -238,12 +238,12 @@ Friend Class AU1x8411
             ' par le AU_Container. De ce fait un message personnalisé s'affiche.
             Throw
         Catch ex As Exception
-            Dim weaex2 As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            weaex2.ErrorNumber = CType(enuExceptionNumber.AU1x8411_initcomplete_error, Integer)
-            Trace.TraceError("Error : " & weaex2.ToString)
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            wae.ErrorNumber = CType(enuExceptionNumber.AU1x8411_initcomplete_error, Integer)
+            Trace.TraceError("Error : " & wae.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
 
-            Throw weaex2
+            Throw wae
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
@@ -367,12 +367,12 @@ Friend Class AU1x8411
             ' par le AU_Container. De ce fait un message personnalisé s'affiche.
             Throw
         Catch ex As Exception
-            Dim weaex2 As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
-            weaex2.ErrorNumber = CType(enuExceptionNumber.AU1x8411_pretest_error, Integer)
-            Trace.TraceError("Error : " & weaex2.ToString)
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
+            wae.ErrorNumber = CType(enuExceptionNumber.AU1x8411_pretest_error, Integer)
+            Trace.TraceError("Error : " & wae.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 
-            Throw weaex2
+            Throw wae
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return MyBase.PreTest()
@@ -425,12 +425,12 @@ Friend Class AU1x8411
             ' par le AU_Container. De ce fait un message personnalisé s'affiche.
             Throw
         Catch ex As Exception
-            Dim weaex2 As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
-            weaex2.ErrorNumber = CType(enuExceptionNumber.AU1x8411_test_error, Integer)
-            Trace.TraceError("Error : " & weaex2.ToString)
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
+            wae.ErrorNumber = CType(enuExceptionNumber.AU1x8411_test_error, Integer)
+            Trace.TraceError("Error : " & wae.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "Test")
 
-            Throw weaex2
+            Throw wae
 
         Finally
             ' The local references to the Access controls are cleared whether the test passed,
@@ -505,12 +505,12 @@ Friend Class AU1x8411
             ' par le AU_Container. De ce fait un message personnalisé s'affiche.
             Throw
         Catch ex As Exception
-            Dim weaex2 As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
-            weaex2.ErrorNumber = CType(enuExceptionNumber.AU1x8411_testcomplete_error, Integer)
-            Trace.TraceError("Error : " & weaex2.ToString)
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
+            wae.ErrorNumber = CType(enuExceptionNumber.AU1x8411_testcomplete_error, Integer)
+            Trace.TraceError("Error : " & wae.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
 
-            Throw weaex2
+            Throw wae
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete()

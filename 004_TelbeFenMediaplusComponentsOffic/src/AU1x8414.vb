@@ -89,7 +89,7 @@ Friend Class AU1x8414
             My.Component.PreInit.CommonTasks()
             My.Component.PreInit.SaveParamUser(userParameters)
             My.Component.PreInit.FinalTasks(userParameters)
-        Catch webEx As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
             Throw
         Catch ex As Exception
@@ -134,7 +134,7 @@ Friend Class AU1x8414
 
             My.Component.Init.FinalTasks()
 
-        Catch webEx As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
             Throw
         Catch ex As Exception
@@ -184,7 +184,7 @@ Friend Class AU1x8414
                 Return state
             End If
 
-        Catch webEx As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
             Throw
         Catch ex As Exception
@@ -308,7 +308,7 @@ Friend Class AU1x8414
                 Return state
             End If
 
-        Catch webEx As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw
         Catch ex As Exception
@@ -427,7 +427,7 @@ Friend Class AU1x8414
             ' Reached only if every close above returned Ready.
             My.Component.TestComplete.finalTasks(Paths.WorkingFolder)
 
-        Catch webEx As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw
         Catch ex As Exception

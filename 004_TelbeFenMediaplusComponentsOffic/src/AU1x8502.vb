@@ -125,17 +125,17 @@ Friend Class AU1x8502
             Throw 'On fait remonter l'erreur dans la couche supérieure
         Catch ex As Exception
             'Création de l'exception genie
-            Dim geniEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " _
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " _
                                                        & Me.GetType.ToString(), ex)
             'Ajout du n° de l'erreur
-            geniEx.ErrorNumber = enuExceptionNumber.AU1x8502_preinit_error
+            wae.ErrorNumber = enuExceptionNumber.AU1x8502_preinit_error
 
-            Trace.TraceError("Error : " & geniEx.ToString())
+            Trace.TraceError("Error : " & wae.ToString())
 
             ' Sortie de la fonction appelante
             TraceHelp.FinTrace(Me.GetType.ToString(), NameOf(PreInit))
 
-            Throw geniEx 'On fait remonter l'erreur dans la couche supérieure
+            Throw wae 'On fait remonter l'erreur dans la couche supérieure
         End Try
 
         ' Sortie de la fonction appelante
@@ -193,17 +193,17 @@ Friend Class AU1x8502
             Throw 'On fait remonter l'erreur dans la couche supérieure
         Catch ex As Exception
             'Création de l'exception genie
-            Dim geniEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " _
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " _
                                                        & Me.GetType.ToString(), ex)
             'Ajout du n° de l'erreur
-            geniEx.ErrorNumber = enuExceptionNumber.AU1x8502_init_error
+            wae.ErrorNumber = enuExceptionNumber.AU1x8502_init_error
 
-            Trace.TraceError("Error : " & geniEx.ToString())
+            Trace.TraceError("Error : " & wae.ToString())
 
             ' Sortie de la fonction appelante
             TraceHelp.FinTrace(Me.GetType.ToString(), NameOf(Init))
 
-            Throw geniEx 'On fait remonter l'erreur dans la couche supérieure
+            Throw wae 'On fait remonter l'erreur dans la couche supérieure
         Finally
             ' This releases the local reference on every path, including after an exception.
             fiSource = Nothing
@@ -266,17 +266,17 @@ Friend Class AU1x8502
             Throw 'On fait remonter l'erreur dans la couche supérieure
         Catch ex As Exception
             'Création de l'exception genie
-            Dim geniEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " _
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " _
                                                        & Me.GetType.ToString(), ex)
             'Ajout du n° de l'erreur
-            geniEx.ErrorNumber = enuExceptionNumber.AU1x8502_initcomplete_error
+            wae.ErrorNumber = enuExceptionNumber.AU1x8502_initcomplete_error
 
-            Trace.TraceError("Error : " & geniEx.ToString())
+            Trace.TraceError("Error : " & wae.ToString())
 
             ' Sortie de la fonction appelante
             TraceHelp.FinTrace(Me.GetType.ToString(), NameOf(InitComplete))
 
-            Throw geniEx 'On fait remonter l'erreur dans la couche supérieure
+            Throw wae 'On fait remonter l'erreur dans la couche supérieure
         End Try
 
         ' Sortie de la fonction appelante
@@ -445,17 +445,17 @@ Friend Class AU1x8502
             Throw 'On fait remonter l'erreur dans la couche supérieure
         Catch ex As Exception
             'Création de l'exception genie
-            Dim geniEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " _
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " _
                                                        & Me.GetType.ToString(), ex)
             'Ajout du n° de l'erreur
-            geniEx.ErrorNumber = enuExceptionNumber.AU1x8502_pretest_error
+            wae.ErrorNumber = enuExceptionNumber.AU1x8502_pretest_error
 
-            Trace.TraceError("Error : " & geniEx.ToString())
+            Trace.TraceError("Error : " & wae.ToString())
 
             ' Sortie de la fonction appelante
             TraceHelp.FinTrace(Me.GetType.ToString(), NameOf(PreTest))
 
-            Throw geniEx 'On fait remonter l'erreur dans la couche supérieure
+            Throw wae 'On fait remonter l'erreur dans la couche supérieure
         End Try
 
         ' Sortie de la fonction appelante
@@ -525,17 +525,17 @@ Friend Class AU1x8502
             Throw 'On fait remonter l'erreur dans la couche supérieure
         Catch ex As Exception
             'Création de l'exception genie
-            Dim geniEx As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " _
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " _
                                                        & Me.GetType.ToString(), ex)
             'Ajout du n° de l'erreur
-            geniEx.ErrorNumber = enuExceptionNumber.AU1x8502_test_error
+            wae.ErrorNumber = enuExceptionNumber.AU1x8502_test_error
 
-            Trace.TraceError("Error : " & geniEx.ToString())
+            Trace.TraceError("Error : " & wae.ToString())
 
             ' Sortie de la fonction appelante
             TraceHelp.FinTrace(Me.GetType.ToString(), NameOf(Test))
 
-            Throw geniEx 'On fait remonter l'erreur dans la couche supérieure
+            Throw wae 'On fait remonter l'erreur dans la couche supérieure
 
         End Try
         ' Sortie de la fonction appelante
@@ -631,17 +631,17 @@ Friend Class AU1x8502
             Throw 'On fait remonter l'erreur dans la couche supérieure
         Catch ex As Exception
             'Création de l'exception genie
-            Dim geniEx As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " _
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " _
                                                        & Me.GetType.ToString(), ex)
             'Ajout du n° de l'erreur
-            geniEx.ErrorNumber = enuExceptionNumber.AU1x8502_testcomplete_error
+            wae.ErrorNumber = enuExceptionNumber.AU1x8502_testcomplete_error
 
-            Trace.TraceError("Error : " & geniEx.ToString())
+            Trace.TraceError("Error : " & wae.ToString())
 
             ' Sortie de la fonction appelante
             TraceHelp.FinTrace(Me.GetType.ToString(), NameOf(TestComplete))
 
-            Throw geniEx 'On fait remonter l'erreur dans la couche supérieure
+            Throw wae 'On fait remonter l'erreur dans la couche supérieure
         End Try
         ' Sortie de la fonction appelante
         TraceHelp.FinTrace(Me.GetType.ToString(), NameOf(TestComplete))

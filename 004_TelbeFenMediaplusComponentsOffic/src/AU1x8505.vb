@@ -74,11 +74,11 @@ Friend Class AU1x8505
             TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
             Throw
         Catch ex As Exception
-            Dim ewe As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
-            ewe.ErrorNumber = enuExceptionNumber.AU1x8505_preinit_error
-            Trace.TraceError("Error : " & ewe.ToString)
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
+            wae.ErrorNumber = enuExceptionNumber.AU1x8505_preinit_error
+            Trace.TraceError("Error : " & wae.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
-            Throw ewe
+            Throw wae
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
         Return MyBase.PreInit
@@ -111,11 +111,11 @@ Friend Class AU1x8505
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
             Throw
         Catch ex As Exception
-            Dim ewe As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            ewe.ErrorNumber = enuExceptionNumber.AU1x8505_init_error
-            Trace.TraceError("Error : " & ewe.ToString)
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            wae.ErrorNumber = enuExceptionNumber.AU1x8505_init_error
+            Trace.TraceError("Error : " & wae.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
-            Throw ewe
+            Throw wae
         Finally
             oFileInfos = Nothing
         End Try
@@ -151,11 +151,11 @@ Friend Class AU1x8505
             TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
             Throw
         Catch ex As Exception
-            Dim ewe As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            ewe.ErrorNumber = enuExceptionNumber.AU1x8505_initcomplete_error
-            Trace.TraceError("Error : " & ewe.ToString)
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            wae.ErrorNumber = enuExceptionNumber.AU1x8505_initcomplete_error
+            Trace.TraceError("Error : " & wae.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
-            Throw ewe
+            Throw wae
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
         Return MyBase.InitComplete
@@ -243,11 +243,11 @@ Friend Class AU1x8505
             TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw
         Catch ex As Exception
-            Dim ewe As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
-            ewe.ErrorNumber = enuExceptionNumber.AU1x8505_pretest_error
-            Trace.TraceError("Error : " & ewe.ToString)
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
+            wae.ErrorNumber = enuExceptionNumber.AU1x8505_pretest_error
+            Trace.TraceError("Error : " & wae.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
-            Throw ewe
+            Throw wae
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return MyBase.PreTest
@@ -356,11 +356,11 @@ Friend Class AU1x8505
             TraceHelp.FinTrace(Me.GetType.ToString, "Test")
             Throw
         Catch ex As Exception
-            Dim ewe As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
-            ewe.ErrorNumber = enuExceptionNumber.AU1x8505_test_error
-            Trace.TraceError("Error : " & ewe.ToString)
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
+            wae.ErrorNumber = enuExceptionNumber.AU1x8505_test_error
+            Trace.TraceError("Error : " & wae.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "Test")
-            Throw ewe
+            Throw wae
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
         Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
@@ -414,11 +414,11 @@ Friend Class AU1x8505
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw
         Catch ex As Exception
-            Dim ewe As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
-            ewe.ErrorNumber = enuExceptionNumber.AU1x8505_testcomplete_error
-            Trace.TraceError("Error : " & ewe.ToString)
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
+            wae.ErrorNumber = enuExceptionNumber.AU1x8505_testcomplete_error
+            Trace.TraceError("Error : " & wae.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-            Throw ewe
+            Throw wae
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete

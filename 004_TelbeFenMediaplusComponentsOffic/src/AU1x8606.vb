@@ -66,7 +66,7 @@ Friend Class AU1x8606
             My.Component.PreInit.CommonTasks()
             My.Component.PreInit.SaveParamUser(userParameters)
             My.Component.PreInit.FinalTasks(userParameters)
-        Catch wnbEx As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             tools.traceHelp.finTrace(MyBase.GetType.ToString, "PreInit")
             Throw
         Catch ex As System.Exception
@@ -114,7 +114,7 @@ Friend Class AU1x8606
             ' object checks rely on this.
             My.Component.ApplicationManager.Application.OpenCurrentDatabase(paths.Item("File_DestinationName_1"))
             My.Component.Init.FinalTasks()
-        Catch wnbEx As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             tools.traceHelp.finTrace(MyBase.GetType.ToString, "Init")
             Throw
         Catch ex As Exception
@@ -157,7 +157,7 @@ Friend Class AU1x8606
                 tools.traceHelp.finTrace(MyBase.GetType.ToString, "InitComplete")
                 Return myreadystate
             End If
-        Catch wnbEx As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             tools.traceHelp.finTrace(MyBase.GetType.ToString, "InitComplete")
             Throw
         Catch ex As Exception
@@ -286,7 +286,7 @@ Friend Class AU1x8606
                 Return myreadystate
             End If
 
-        Catch wnbEx As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             tools.traceHelp.finTrace(MyBase.GetType.ToString, "PreTest")
             Throw
         Catch ex As Exception
@@ -493,7 +493,7 @@ Friend Class AU1x8606
             ' Only this path sets a score. Every earlier feedback branch returns Success with
             ' the Score left as the new Result has it.
             result.Message = My.Component.Resources.AuResources.HtmlWellDone
-        Catch wnbEx As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             tools.traceHelp.finTrace(MyBase.GetType.ToString, "Test")
             Throw
         Catch ex As Exception
@@ -552,7 +552,7 @@ Friend Class AU1x8606
             End If
             ' The final tasks get the working folder, after every file in it has been closed.
             My.Component.TestComplete.finalTasks(paths.WorkingFolder)
-        Catch wnbEx As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             tools.traceHelp.finTrace(MyBase.GetType.ToString, "TestComplete")
             Throw
         Catch ex As Exception

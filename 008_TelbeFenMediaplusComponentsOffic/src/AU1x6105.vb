@@ -95,18 +95,18 @@ Friend Class AU1x6105
             My.Component.PreInit.CommonTasks()
             My.Component.PreInit.SaveParamUser(savedUserParameters)
             My.Component.PreInit.FinalTasks(savedUserParameters)
-        Catch whiException As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             ' A WindowsApplicationException from a helper is rethrown unchanged, so its own
             ' error number survives. Only other exceptions are wrapped below with this phase's
             ' number.
             TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
             Throw
         Catch exc As Exception
-            Dim whiException As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, exc)
-            whiException.ErrorNumber = CInt(enuExceptionNumber.AU1x6105_PreInit_Error)
-            System.Diagnostics.Trace.TraceError("Error : " & whiException.ToString)
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, exc)
+            wae.ErrorNumber = CInt(enuExceptionNumber.AU1x6105_PreInit_Error)
+            System.Diagnostics.Trace.TraceError("Error : " & wae.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
-            Throw whiException
+            Throw wae
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
@@ -154,15 +154,15 @@ Friend Class AU1x6105
 
             My.Component.Init.FinalTasks()
 
-        Catch whiException As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString(), "Init")
             Throw
         Catch exc As Exception
-            Dim whiException As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, exc)
-            whiException.ErrorNumber = CInt(enuExceptionNumber.AU1x6105_Init_Error)
-            System.Diagnostics.Trace.TraceError("Error : " & whiException.ToString)
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, exc)
+            wae.ErrorNumber = CInt(enuExceptionNumber.AU1x6105_Init_Error)
+            System.Diagnostics.Trace.TraceError("Error : " & wae.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString(), "Init")
-            Throw whiException
+            Throw wae
         Finally
             sourceFile = Nothing
             sourceFolder = Nothing
@@ -212,15 +212,15 @@ Friend Class AU1x6105
                 TraceHelp.FinTrace(Me.GetType.ToString(), "InitComplete")
                 Return returnValue
             End If
-        Catch whiException As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString(), "InitComplete")
             Throw
         Catch exc As Exception
-            Dim whiException As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, exc)
-            whiException.ErrorNumber = CInt(enuExceptionNumber.AU1x6105_InitComplete_Error)
-            System.Diagnostics.Trace.TraceError("Error : " & whiException.ToString)
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, exc)
+            wae.ErrorNumber = CInt(enuExceptionNumber.AU1x6105_InitComplete_Error)
+            System.Diagnostics.Trace.TraceError("Error : " & wae.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString(), "InitComplete")
-            Throw whiException
+            Throw wae
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString(), "InitComplete")
@@ -310,15 +310,15 @@ Friend Class AU1x6105
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return returnValue
             End If
-        Catch whiException As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
             Throw
         Catch exc As Exception
-            Dim whiException As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, exc)
-            whiException.ErrorNumber = CInt(enuExceptionNumber.AU1x6105_PreTest_Error)
-            System.Diagnostics.Trace.TraceError("Error : " & whiException.ToString)
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, exc)
+            wae.ErrorNumber = CInt(enuExceptionNumber.AU1x6105_PreTest_Error)
+            System.Diagnostics.Trace.TraceError("Error : " & wae.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
-            Throw whiException
+            Throw wae
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
@@ -430,15 +430,15 @@ Friend Class AU1x6105
             ' fresh Result created at the top.
             result.Score = 100
             result.Message = My.Component.Resources.AuResources.HtmlWellDone
-        Catch whiException As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString(), "Test")
             Throw
         Catch exc As Exception
-            Dim whiException As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, exc)
-            whiException.ErrorNumber = CInt(enuExceptionNumber.AU1x6105_Test_Error)
-            System.Diagnostics.Trace.TraceError("Error : " & whiException.ToString)
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, exc)
+            wae.ErrorNumber = CInt(enuExceptionNumber.AU1x6105_Test_Error)
+            System.Diagnostics.Trace.TraceError("Error : " & wae.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString(), "Test")
-            Throw whiException
+            Throw wae
         Finally
             tableDef = Nothing
             If recordset IsNot Nothing Then
@@ -507,15 +507,15 @@ Friend Class AU1x6105
                 Return returnValue
             End If
             My.Component.TestComplete.finalTasks(Paths.WorkingFolder)
-        Catch whiException As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
             Throw
         Catch exc As Exception
-            Dim whiException As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, exc)
-            whiException.ErrorNumber = CInt(enuExceptionNumber.AU1x6105_TestComplete_Error)
-            System.Diagnostics.Trace.TraceError("Error : " & whiException.ToString)
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, exc)
+            wae.ErrorNumber = CInt(enuExceptionNumber.AU1x6105_TestComplete_Error)
+            System.Diagnostics.Trace.TraceError("Error : " & wae.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
-            Throw whiException
+            Throw wae
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")

@@ -108,14 +108,14 @@ Friend Class AU1x6116
             My.Component.PreInit.SaveParamUser(userParameters)
             My.Component.PreInit.FinalTasks(userParameters)
 
-        Catch vxpException As TelbeFen.Common.Exceptions.WindowsApplicationException
+        Catch ex As TelbeFen.Common.Exceptions.WindowsApplicationException
             'Renvoi de l'exception à plus au niveau
             TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
             Throw
-        Catch vxpException As System.Exception
+        Catch ex As System.Exception
             ' Any other exception is wrapped with this phase's error number and the original kept
             ' as the inner exception.
-            Dim vioBaseException As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType().ToString, vxpException)
+            Dim vioBaseException As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType().ToString, ex)
 
             vioBaseException.ErrorNumber = enuExceptionNumber.AU1x6116_PreInit_Error
             Trace.TraceError("Error : " & vioBaseException.ToString)
@@ -167,11 +167,11 @@ Friend Class AU1x6116
 
             My.Component.Init.FinalTasks()
 
-        Catch vxpException As TelbeFen.Common.Exceptions.WindowsApplicationException
+        Catch ex As TelbeFen.Common.Exceptions.WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
             Throw
-        Catch vxpException As System.Exception
-            Dim vioBaseException As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString, vxpException)
+        Catch ex As System.Exception
+            Dim vioBaseException As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString, ex)
 
             vioBaseException.ErrorNumber = enuExceptionNumber.AU1x6116_Init_Error
             Trace.TraceError("Error : " & vioBaseException.ToString)
@@ -217,11 +217,11 @@ Friend Class AU1x6116
                 Return vteCurReadyState
             End If
 
-        Catch vxpException As TelbeFen.Common.Exceptions.WindowsApplicationException
+        Catch ex As TelbeFen.Common.Exceptions.WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
             Throw
-        Catch vxpException As System.Exception
-            Dim vioBaseException As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString, vxpException)
+        Catch ex As System.Exception
+            Dim vioBaseException As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString, ex)
 
             vioBaseException.ErrorNumber = enuExceptionNumber.AU1x6116_InitComplete_Error
             Trace.TraceError("Error : " & vioBaseException.ToString)
@@ -277,11 +277,11 @@ Friend Class AU1x6116
                 Return vteCurReadyState
             End If
 
-        Catch vxpException As TelbeFen.Common.Exceptions.WindowsApplicationException
+        Catch ex As TelbeFen.Common.Exceptions.WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
             Throw
-        Catch vxpException As System.Exception
-            Dim vioBaseException As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType().ToString, vxpException)
+        Catch ex As System.Exception
+            Dim vioBaseException As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType().ToString, ex)
 
             vioBaseException.ErrorNumber = enuExceptionNumber.AU1x6116_PreTest_Error
             Trace.TraceError("Error : " & vioBaseException.ToString)
@@ -324,11 +324,11 @@ Friend Class AU1x6116
             result.Message = My.Component.Resources.AuResources.HtmlWellDone
 
 
-        Catch vxpException As TelbeFen.Common.Exceptions.WindowsApplicationException
+        Catch ex As TelbeFen.Common.Exceptions.WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "Test")
             Throw
-        Catch vxpException As System.Exception
-            Dim vioBaseException As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType().ToString, vxpException)
+        Catch ex As System.Exception
+            Dim vioBaseException As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType().ToString, ex)
 
             vioBaseException.ErrorNumber = enuExceptionNumber.AU1x6116_Test_Error
             Trace.TraceError("Error : " & vioBaseException.ToString)
@@ -399,11 +399,11 @@ Friend Class AU1x6116
 
             My.Component.TestComplete.finalTasks(Paths.WorkingFolder)
 
-        Catch vxpException As TelbeFen.Common.Exceptions.WindowsApplicationException
+        Catch ex As TelbeFen.Common.Exceptions.WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
             Throw
-        Catch vxpException As System.Exception
-            Dim vioBaseException As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType().ToString, vxpException)
+        Catch ex As System.Exception
+            Dim vioBaseException As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType().ToString, ex)
 
             vioBaseException.ErrorNumber = enuExceptionNumber.AU1x6116_TestComplete_Error
             Trace.TraceError("Error : " & vioBaseException.ToString)
@@ -466,11 +466,11 @@ Friend Class AU1x6116
 
             TraceHelp.FinTrace("AU1x6116", "GetDatabase116", "Ok")
             Return New ReadyState(ReadyState.EnuReadyState.Ok)
-        Catch vxpException As TelbeFen.Common.Exceptions.WindowsApplicationException
+        Catch ex As TelbeFen.Common.Exceptions.WindowsApplicationException
             TraceHelp.FinTrace("AU1x6116", "GetDatabase116")
             Throw
-        Catch vxpException As System.Exception
-            Dim vioBaseException As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la fonction getDatabase116 du point 116", vxpException)
+        Catch ex As System.Exception
+            Dim vioBaseException As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la fonction getDatabase116 du point 116", ex)
 
             vioBaseException.ErrorNumber = enuExceptionNumber.AU1x6116_GetDatabase116
             Trace.TraceError("Error : " & vioBaseException.ToString)

@@ -91,12 +91,12 @@ Friend Class AU1x6210
          TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
          Throw
       Catch ex As Exception
-         Dim m_oeniExceptions As Exceptions.WindowsApplicationException
-         m_oeniExceptions = New Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
-         m_oeniExceptions.ErrorNumber = enuExceptionNumber.AU1x6210_PreInit_Error
-         Trace.TraceError("Error : " & m_oeniExceptions.ToString)
+         Dim wae As Exceptions.WindowsApplicationException
+         wae = New Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
+         wae.ErrorNumber = enuExceptionNumber.AU1x6210_PreInit_Error
+         Trace.TraceError("Error : " & wae.ToString)
          TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
-         Throw m_oeniExceptions
+         Throw wae
       End Try
       TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
       Return MyBase.PreInit()
@@ -131,12 +131,12 @@ Friend Class AU1x6210
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
             Throw
         Catch ex As Exception
-            Dim m_oeniExceptions As Exceptions.WindowsApplicationException
-            m_oeniExceptions = New Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            m_oeniExceptions.ErrorNumber = enuExceptionNumber.AU1x6210_Init_Error
-            Trace.TraceError("Error : " & m_oeniExceptions.ToString)
+            Dim wae As Exceptions.WindowsApplicationException
+            wae = New Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            wae.ErrorNumber = enuExceptionNumber.AU1x6210_Init_Error
+            Trace.TraceError("Error : " & wae.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
-            Throw m_oeniExceptions
+            Throw wae
         Finally
             ' Clears the local copy list whether the copy succeeded or threw.
             fichier = Nothing
@@ -169,12 +169,12 @@ Friend Class AU1x6210
          TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
          Throw
       Catch ex As Exception
-         Dim m_oeniExceptions As Exceptions.WindowsApplicationException
-         m_oeniExceptions = New Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-         m_oeniExceptions.ErrorNumber = enuExceptionNumber.AU1x6210_InitComplete_Error
-         Trace.TraceError("Error : " & m_oeniExceptions.ToString)
+         Dim wae As Exceptions.WindowsApplicationException
+         wae = New Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+         wae.ErrorNumber = enuExceptionNumber.AU1x6210_InitComplete_Error
+         Trace.TraceError("Error : " & wae.ToString)
          TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
-         Throw m_oeniExceptions
+         Throw wae
       End Try
       TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
       Return MyBase.InitComplete()
@@ -233,12 +233,12 @@ Friend Class AU1x6210
          TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
          Throw
       Catch ex As Exception
-         Dim m_oeniExceptions As Exceptions.WindowsApplicationException
-         m_oeniExceptions = New Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
-         m_oeniExceptions.ErrorNumber = enuExceptionNumber.AU1x6210_PreTest_Error
-         Trace.TraceError("Error : " & m_oeniExceptions.ToString)
+         Dim wae As Exceptions.WindowsApplicationException
+         wae = New Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
+         wae.ErrorNumber = enuExceptionNumber.AU1x6210_PreTest_Error
+         Trace.TraceError("Error : " & wae.ToString)
          TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
-         Throw m_oeniExceptions
+         Throw wae
       End Try
 
       TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
@@ -274,12 +274,12 @@ Friend Class AU1x6210
             TraceHelp.FinTrace(Me.GetType.ToString, "Test")
             Throw
         Catch ex As Exception
-            Dim m_oeniExceptions As Exceptions.WindowsApplicationException
-            m_oeniExceptions = New Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
-            m_oeniExceptions.ErrorNumber = enuExceptionNumber.AU1x6210_Test_Error
-            Trace.TraceError("Error : " & m_oeniExceptions.ToString)
+            Dim wae As Exceptions.WindowsApplicationException
+            wae = New Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
+            wae.ErrorNumber = enuExceptionNumber.AU1x6210_Test_Error
+            Trace.TraceError("Error : " & wae.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "Test")
-            Throw m_oeniExceptions
+            Throw wae
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
         Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
@@ -327,12 +327,12 @@ Friend Class AU1x6210
          TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
          Throw
       Catch ex As Exception
-         Dim m_oeniExceptions As Exceptions.WindowsApplicationException
-         m_oeniExceptions = New Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
-         m_oeniExceptions.ErrorNumber = enuExceptionNumber.AU1x6210_TestComplete_Error
-         Trace.TraceError("Error : " & m_oeniExceptions.ToString)
+         Dim wae As Exceptions.WindowsApplicationException
+         wae = New Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
+         wae.ErrorNumber = enuExceptionNumber.AU1x6210_TestComplete_Error
+         Trace.TraceError("Error : " & wae.ToString)
          TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-         Throw m_oeniExceptions
+         Throw wae
       End Try
       TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
       Return MyBase.TestComplete()

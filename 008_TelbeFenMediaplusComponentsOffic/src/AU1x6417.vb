@@ -76,7 +76,7 @@ Friend Class AU1x6417
 
             My.Component.PreInit.FinalTasks(userParameters)
 
-        Catch pocWaEx As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
             Throw
 
@@ -132,7 +132,7 @@ Friend Class AU1x6417
 
             My.Component.Init.FinalTasks()
 
-        Catch pocWaEx As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Init")
             Throw
 
@@ -186,7 +186,7 @@ Friend Class AU1x6417
                 Return tmpReadyState
             End If
 
-        Catch pocWaEx As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
             Throw
 
@@ -297,7 +297,7 @@ Friend Class AU1x6417
                 Return tmpReadyState
             End If
 
-        Catch pocWaEx As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw
 
@@ -367,7 +367,7 @@ Friend Class AU1x6417
             result.Score = 100
             result.Message = My.Component.Resources.AuResources.HtmlWellDone
 
-        Catch pocWaEx As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test")
             Throw
 
@@ -441,7 +441,7 @@ Friend Class AU1x6417
 
             My.Component.TestComplete.finalTasks(Paths.WorkingFolder)
 
-        Catch pocWaEx As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw
 

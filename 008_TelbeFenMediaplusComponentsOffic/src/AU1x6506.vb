@@ -77,7 +77,7 @@ Friend Class AU1x6506
             'saving Param user
             My.Component.PreInit.SaveParamUser(userParameters)
             My.Component.PreInit.FinalTasks(userParameters)
-        Catch generatedExceptionName As WindowsApplicationException
+        Catch exc As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
             ' A WindowsApplicationException is rethrown unchanged so an error number set
             ' further down is kept. Anything else is wrapped below with this phase's own

@@ -98,11 +98,11 @@ Class AU1x6508
             Throw
 
         Catch ex As Exception
-            Dim lXapWinApp As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
-            lXapWinApp.ErrorNumber = System.Convert.ToInt32(AU1x6508.enuExceptionNumber.AU1x6508_PreInit_Error)
-            Trace.TraceError("Error : " & lXapWinApp.ToString)
+            Dim wae As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
+            wae.ErrorNumber = System.Convert.ToInt32(AU1x6508.enuExceptionNumber.AU1x6508_PreInit_Error)
+            Trace.TraceError("Error : " & wae.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
-            Throw lXapWinApp
+            Throw wae
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
         Return MyBase.PreInit()
@@ -141,11 +141,11 @@ Class AU1x6508
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
             Throw
         Catch ex As Exception
-            Dim lXapWinApp As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            lXapWinApp.ErrorNumber = System.Convert.ToInt32(AU1x6508.enuExceptionNumber.AU1x6508_Init_Error)
-            Trace.TraceError("Error : " & lXapWinApp.ToString)
+            Dim wae As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            wae.ErrorNumber = System.Convert.ToInt32(AU1x6508.enuExceptionNumber.AU1x6508_Init_Error)
+            Trace.TraceError("Error : " & wae.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
-            Throw lXapWinApp
+            Throw wae
         Finally
             ' Cleared on success and on exception.
             filInfos = Nothing
@@ -186,11 +186,11 @@ Class AU1x6508
             TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
             Throw
         Catch ex As Exception
-            Dim lXapWinApp As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            lXapWinApp.ErrorNumber = System.Convert.ToInt32(AU1x6508.enuExceptionNumber.AU1x6508_InitComplete_Error)
-            Trace.TraceError("Error : " & lXapWinApp.ToString)
+            Dim wae As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            wae.ErrorNumber = System.Convert.ToInt32(AU1x6508.enuExceptionNumber.AU1x6508_InitComplete_Error)
+            Trace.TraceError("Error : " & wae.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
-            Throw lXapWinApp
+            Throw wae
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
         Return MyBase.InitComplete()
@@ -261,11 +261,11 @@ Class AU1x6508
             TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw
         Catch ex As Exception
-            Dim lXapWinApp As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
-            lXapWinApp.ErrorNumber = System.Convert.ToInt32(AU1x6508.enuExceptionNumber.AU1x6508_PreTest_Error)
-            Trace.TraceError("Error : " & lXapWinApp.ToString)
+            Dim wae As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
+            wae.ErrorNumber = System.Convert.ToInt32(AU1x6508.enuExceptionNumber.AU1x6508_PreTest_Error)
+            Trace.TraceError("Error : " & wae.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
-            Throw lXapWinApp
+            Throw wae
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return MyBase.PreTest()
@@ -522,11 +522,11 @@ Class AU1x6508
             TraceHelp.FinTrace(Me.GetType.ToString, "Test")
             Throw
         Catch ex As Exception
-            Dim lXapWinApp As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
-            lXapWinApp.ErrorNumber = System.Convert.ToInt32(AU1x6508.enuExceptionNumber.AU1x6508_Test_Error)
-            Trace.TraceError("Error : " & lXapWinApp.ToString)
+            Dim wae As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
+            wae.ErrorNumber = System.Convert.ToInt32(AU1x6508.enuExceptionNumber.AU1x6508_Test_Error)
+            Trace.TraceError("Error : " & wae.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "Test")
-            Throw lXapWinApp
+            Throw wae
         Finally
             ' Only a report that this method opened is closed, with its design saved.
             ' strReportName is empty when no report matched. myReportIsNotOpen is True for a
@@ -587,11 +587,11 @@ Class AU1x6508
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw
         Catch ex As Exception
-            Dim lXapWinApp As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
-            lXapWinApp.ErrorNumber = System.Convert.ToInt32(AU1x6508.enuExceptionNumber.AU1x6508_TestComplete_Error)
-            Trace.TraceError("Error : " & lXapWinApp.ToString)
+            Dim wae As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
+            wae.ErrorNumber = System.Convert.ToInt32(AU1x6508.enuExceptionNumber.AU1x6508_TestComplete_Error)
+            Trace.TraceError("Error : " & wae.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-            Throw lXapWinApp
+            Throw wae
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete()

@@ -346,7 +346,7 @@ Friend Class AU1x8205
 			'access the Field property in DAO library
 			dateField = My.Component.ApplicationManager.Application.CurrentDb.TableDefs(My.Component.Resources.AUResources.GetStringValue("var_tableCommandes_Name")).Fields(My.Component.Resources.AUResources.GetStringValue("var_FieldDateCom_Name"))
 			'Test if the field datatype is a "DateTime"
-			If dateField.Type <> 8 Then
+			If dateField.Type <> Microsoft.Office.Interop.Access.Dao.DataTypeEnum.dbDate Then
 				' Reached when the field's DAO type is not 8 (dbDate). A wrong answer still
 				' returns Ok. Only the Score assignment at the end gives 100, so every early
 				' return leaves Score unset.

@@ -497,7 +497,7 @@ Friend Class AU1x8502
 
                 ' Teste si l'état est ancré
                 If DirectCast(My.Component.ApplicationManager.Application.Reports(My.Component.Resources.AuResources.GetStringValue("var_reportClients_Name")),
-                          AccessInterop._Report3).CurrentView <> 5 Then
+                          AccessInterop._Report3).CurrentView <> AccessInterop.AcCurrentView.acCurViewPreview Then
                     ' The report must report CurrentView equal to 5 to score. Any other view
                     ' gives the SRF response. The report is only looked up in Reports after
                     ' the state check above has found it open.

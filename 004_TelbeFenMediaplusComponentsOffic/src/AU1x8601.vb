@@ -307,7 +307,7 @@ Friend Class AU1x8601
             ' be an open query.
             Dim qdf As Microsoft.Office.Interop.Access.Dao.QueryDef = My.Component.ApplicationManager.Application.CurrentDb().QueryDefs(My.Component.ApplicationManager.Application.CurrentObjectName)
             'Vérifie si la requete est une requete sélection
-            If qdf.Type <> 0 Then
+            If qdf.Type <> Microsoft.Office.Interop.Access.Dao.QueryDefTypeEnum.dbQSelect Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_H")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_H")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)

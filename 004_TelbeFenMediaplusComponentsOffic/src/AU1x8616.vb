@@ -304,36 +304,36 @@ Friend Class AU1x8616
             ' Html_Response_SRF with a label naming the type the candidate built.
             Select Case SRF.Type
 
-                Case 0 ' dbQSelect
+                Case QueryDefTypeEnum.dbQSelect
                     'ici c'est une requete simple de selection
                     messageResul = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF").Replace("#1", My.Component.Resources.AuResources.GetStringValue("var_selection_Type"))
 
-                Case 16 ' dbQCrosstab
+                Case QueryDefTypeEnum.dbQCrosstab
                     messageResul = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF").Replace("#1", My.Component.Resources.AuResources.GetStringValue("var_analyse_Type"))
 
-                Case 32 ' dbQDelete
+                Case QueryDefTypeEnum.dbQDelete
                     messageResul = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF").Replace("#1", My.Component.Resources.AuResources.GetStringValue("var_delete_Type"))
 
-                Case 48 ' dbQUpdate
+                Case QueryDefTypeEnum.dbQUpdate
                     messageResul = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF").Replace("#1", My.Component.Resources.AuResources.GetStringValue("var_update_Type"))
 
-                Case 64 ' dbQAppend
+                Case QueryDefTypeEnum.dbQAppend
                     messageResul = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF").Replace("#1", My.Component.Resources.AuResources.GetStringValue("var_add_Type"))
 
-                Case 80 ' dbQMakeTable
+                Case QueryDefTypeEnum.dbQMakeTable
                     'ici c'est une requete creation
                     messageResul = ""
 
-                Case 96 ' dbQDDL
+                Case QueryDefTypeEnum.dbQDDL
                     messageResul = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF").Replace("#1", My.Component.Resources.AuResources.GetStringValue("var_data_Type"))
 
-                Case 112 ' dbQSQLPassThrough
+                Case QueryDefTypeEnum.dbQSQLPassThrough
                     messageResul = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF").Replace("#1", My.Component.Resources.AuResources.GetStringValue("var_direct_Type"))
 
-                Case 128 ' dbQUnion
+                Case QueryDefTypeEnum.dbQSetOperation
                     messageResul = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF").Replace("#1", My.Component.Resources.AuResources.GetStringValue("var_union_Type"))
 
-                Case 240 ' dbQSetOperation
+                Case QueryDefTypeEnum.dbQAction
                     messageResul = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF").Replace("#1", My.Component.Resources.AuResources.GetStringValue("var_action_Type"))
 
                 Case Else
@@ -342,7 +342,7 @@ Friend Class AU1x8616
 
             ' Every query type except 80 (make-table) ends here with the type feedback only. Score
             ' is never set on this path, so it keeps whatever the new Result holds.
-            If SRF.Type <> 80 Then
+            If SRF.Type <> QueryDefTypeEnum.dbQMakeTable Then
                 result.Message = messageResul
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
                 Return New ReadyState(ReadyState.EnuReadyState.Ok)

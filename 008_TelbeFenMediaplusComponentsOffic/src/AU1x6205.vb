@@ -309,7 +309,7 @@ Friend Class AU1x6205 : Inherits AssignedUnitModel
             myField = tableDest.Fields(My.Component.Resources.AuResources.GetStringValue("var_FieldDateCom_Name"))
 
             'Si le type du champ n'est pas type date
-            If CInt(myField.Type) <> 8 Then
+            If CInt(myField.Type) <> DataTypeEnum.dbDate Then
                 'Renvoyer 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 ' Reached when the type is not 8, which is DAO's dbDate. The type is checked

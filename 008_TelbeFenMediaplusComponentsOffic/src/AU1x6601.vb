@@ -340,7 +340,7 @@ Friend Class AU1x6601
             Dim query As Dao.QueryDef = My.Component.ApplicationManager.Application.CurrentDb.QueryDefs(My.Component.ApplicationManager.Application.CurrentObjectName)
             ' In DAO a QueryDef Type of 0 is a select query. Action, crosstab and other query
             ' types get response H.
-            If query.Type <> 0 Then
+            If query.Type <> Dao.QueryDefTypeEnum.dbQSelect Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_H")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_H")
                 Return New Base.AssignedUnit.ReadyState(1)

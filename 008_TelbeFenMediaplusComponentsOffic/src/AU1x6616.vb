@@ -462,27 +462,27 @@ Friend Class AU1x6616
             ' pass-through, 128 union and 240 action. Every type except make-table produces
             ' Html_Response_A, with #1 replaced by the name of the type found.
             Select Case myqueryDef.Type
-                Case 0
+                Case Dao.QueryDefTypeEnum.dbQSelect
                     resultat = My.Component.Resources.AuResources.GetStringValue("Html_Response_A").Replace("#1", My.Component.Resources.AuResources.GetStringValue("var_selection_Type"))
-                Case 16
+                Case Dao.QueryDefTypeEnum.dbQCrosstab
                     resultat = My.Component.Resources.AuResources.GetStringValue("Html_Response_A").Replace("#1", My.Component.Resources.AuResources.GetStringValue("var_analyse_Type"))
-                Case 32
+                Case Dao.QueryDefTypeEnum.dbQDelete
                     resultat = My.Component.Resources.AuResources.GetStringValue("Html_Response_A").Replace("#1", My.Component.Resources.AuResources.GetStringValue("var_delete_Type"))
-                Case 48
+                Case Dao.QueryDefTypeEnum.dbQUpdate
                     resultat = My.Component.Resources.AuResources.GetStringValue("Html_Response_A").Replace("#1", My.Component.Resources.AuResources.GetStringValue("var_update_Type"))
-                Case 64
+                Case Dao.QueryDefTypeEnum.dbQAppend
                     resultat = My.Component.Resources.AuResources.GetStringValue("Html_Response_A").Replace("#1", My.Component.Resources.AuResources.GetStringValue("var_add_Type"))
                 ' Make-table is the expected type. It goes on to the SQL checks below, so no
                 ' message is set here.
-                Case 80
+                Case Dao.QueryDefTypeEnum.dbQMakeTable
                     resultat = ""
-                Case 96
+                Case Dao.QueryDefTypeEnum.dbQDDL
                     resultat = My.Component.Resources.AuResources.GetStringValue("Html_Response_A").Replace("#1", My.Component.Resources.AuResources.GetStringValue("var_data_Type"))
-                Case 112
+                Case Dao.QueryDefTypeEnum.dbQSQLPassThrough
                     resultat = My.Component.Resources.AuResources.GetStringValue("Html_Response_A").Replace("#1", My.Component.Resources.AuResources.GetStringValue("var_direct_Type"))
-                Case 128
+                Case Dao.QueryDefTypeEnum.dbQSetOperation
                     resultat = My.Component.Resources.AuResources.GetStringValue("Html_Response_A").Replace("#1", My.Component.Resources.AuResources.GetStringValue("var_union_Type"))
-                Case 240
+                Case Dao.QueryDefTypeEnum.dbQAction
                     resultat = My.Component.Resources.AuResources.GetStringValue("Html_Response_A").Replace("#1", My.Component.Resources.AuResources.GetStringValue("var_action_Type"))
                 ' A value not listed above is reported with the unknown type name.
                 Case Else
@@ -492,7 +492,7 @@ Friend Class AU1x6616
             ' A wrong query type ends the test with a message but still returns Ready. A wrong
             ' answer is a normal outcome, not an error, and Score is left as the new Result
             ' holds it.
-            If myqueryDef.Type <> 80 Then
+            If myqueryDef.Type <> Dao.QueryDefTypeEnum.dbQMakeTable Then
                 result.Message = resultat
                 ' Fin de fonction
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")

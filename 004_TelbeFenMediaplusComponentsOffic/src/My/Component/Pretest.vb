@@ -193,7 +193,7 @@ Namespace My.Component
 
                 ' AcCurrentView 0 is design view, which has no current record, so the Dirty checks
                 ' are skipped there. When getActiveObject returns Nothing, the check also passes.
-                If Not cFm Is Nothing AndAlso cFm.CurrentView <> 0 Then
+                If Not cFm Is Nothing AndAlso cFm.CurrentView <> AcCurrentView.acCurViewDesign Then
                     ' A pending edit on the main form is reported first. Subforms are examined
                     ' only when the main form is clean.
                     If cFm.Dirty Then

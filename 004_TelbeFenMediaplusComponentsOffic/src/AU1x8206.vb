@@ -129,7 +129,7 @@ Friend Class AU1x8206
             Client.Plugin.Base.Component.FileSystem.FileCopy(myFolder, False)
 
             'ouverture du fichier accessdatabase
-            CType(My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Access._Application).OpenCurrentDatabase(Me.Paths.Item("File_DestinationName_1"), False, "")
+            My.Component.ApplicationManager.Application.OpenCurrentDatabase(Me.Paths.Item("File_DestinationName_1"), False, "")
 
             Call My.Component.Init.FinalTasks()
 
@@ -164,13 +164,13 @@ Friend Class AU1x8206
 
 
             'la base de données est ouverte donc :
-            CType(My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Access._Application).DoCmd.SelectObject(AcObjectType.acTable, My.Component.Resources.AuResources.GetStringValue("var_tableArticles_Name"), True)
+            My.Component.ApplicationManager.Application.DoCmd.SelectObject(AcObjectType.acTable, My.Component.Resources.AuResources.GetStringValue("var_tableArticles_Name"), True)
 
             'check field table
             InitFieldTable = common.getFields(My.Component.Resources.AuResources.GetStringValue("var_tableArticles_Name"), Tools.Common.paramField.name, True)
             ' The field list is captured before the table opens in design view, so PreTest can
             ' compare the learner's table against it through FieldTableOK.
-            CType(My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Access._Application).DoCmd.OpenTable(My.Component.Resources.AuResources.GetStringValue("var_tableArticles_Name"), AcView.acViewDesign, AcOpenDataMode.acEdit)
+            My.Component.ApplicationManager.Application.DoCmd.OpenTable(My.Component.Resources.AuResources.GetStringValue("var_tableArticles_Name"), AcView.acViewDesign, AcOpenDataMode.acEdit)
 
             state = My.Component.InitComplete.FinalTasks()
             If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
@@ -303,7 +303,7 @@ Friend Class AU1x8206
         Try
 
             'verification que le champ code category passe en srf liste
-            fld = CType(CType(My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Access._Application).CurrentDb.TableDefs.Item(My.Component.Resources.AuResources.GetStringValue("var_tableArticles_Name")), DAO.TableDef).Fields.Item(My.Component.Resources.AuResources.GetStringValue("var_FieldCodeCat_Name"))
+            fld = CType(My.Component.ApplicationManager.Application.CurrentDb.TableDefs.Item(My.Component.Resources.AuResources.GetStringValue("var_tableArticles_Name")), DAO.TableDef).Fields.Item(My.Component.Resources.AuResources.GetStringValue("var_FieldCodeCat_Name"))
 
             'verifie que rowsourcetype est un liste
             For i As Integer = 0 To fld.Properties.Count - 1

@@ -120,7 +120,7 @@ Friend Class AU1x8207
 
             ' Opens the working copy, not the source, so the source practice file is never
             ' modified by the exercise.
-            CType(My.Component.ApplicationManager.Application, accessApp._Application).OpenCurrentDatabase(Paths.Item("File_DestinationName_1"), False, "")
+            My.Component.ApplicationManager.Application.OpenCurrentDatabase(Paths.Item("File_DestinationName_1"), False, "")
 
             My.Component.Init.FinalTasks()
 
@@ -158,14 +158,14 @@ Friend Class AU1x8207
 
 
             ' Ouverture de la table articles
-            CType(My.Component.ApplicationManager.Application, accessApp._Application).DoCmd.SelectObject(accessApp.AcObjectType.acTable, My.Component.Resources.AuResources.GetStringValue("var_tableArticles_Name"), True)
+            My.Component.ApplicationManager.Application.DoCmd.SelectObject(accessApp.AcObjectType.acTable, My.Component.Resources.AuResources.GetStringValue("var_tableArticles_Name"), True)
 
             ' Récupération des champs de la table articles
             InitFieldTable = common.getFields(My.Component.Resources.AuResources.GetStringValue("var_tableArticles_Name"), Tools.Common.paramField.name, True)
 
             ' Design view with edit mode is where the learner sets the primary key. PreTest
             ' checks that this object is still open and active.
-            CType(My.Component.ApplicationManager.Application, accessApp._Application).DoCmd.OpenTable(My.Component.Resources.AuResources.GetStringValue("var_tableArticles_Name"), accessApp.AcView.acViewDesign, accessApp.AcOpenDataMode.acEdit)
+            My.Component.ApplicationManager.Application.DoCmd.OpenTable(My.Component.Resources.AuResources.GetStringValue("var_tableArticles_Name"), accessApp.AcView.acViewDesign, accessApp.AcOpenDataMode.acEdit)
 
             CommonReadyState = My.Component.InitComplete.FinalTasks()
             If CommonReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
@@ -285,7 +285,7 @@ Friend Class AU1x8207
         Try
             ' Reads the definition as saved in the current database. Item throws if the table
             ' is missing, and that surfaces as the test_error code.
-            thisTableDef = CType(My.Component.ApplicationManager.Application, accessApp._Application).CurrentDb.TableDefs.Item(My.Component.Resources.AuResources.GetStringValue("var_tableArticles_Name"))
+            thisTableDef = My.Component.ApplicationManager.Application.CurrentDb.TableDefs.Item(My.Component.Resources.AuResources.GetStringValue("var_tableArticles_Name"))
             ' DAO Indexes is a COM collection. Copying it into a List allows the FindAll and
             ' Exists predicates below.
             For Each itemIndex As Microsoft.Office.Interop.Access.Dao.Index In thisTableDef.Indexes

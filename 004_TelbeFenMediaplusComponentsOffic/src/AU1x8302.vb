@@ -190,7 +190,7 @@ Class AU1x8302
             ' The database opens non-exclusively and with an empty password. Its path comes
             ' from Paths.Item("File_DestinationName_1"), the key PreTest and TestComplete also
             ' use to find this file, so the key must stay in step with the copy entry above.
-            DirectCast(My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Access._Application).OpenCurrentDatabase(Me.Paths.Item("File_DestinationName_1"), False, "")
+            My.Component.ApplicationManager.Application.OpenCurrentDatabase(Me.Paths.Item("File_DestinationName_1"), False, "")
 
             My.Component.Init.FinalTasks()
 
@@ -235,7 +235,7 @@ Class AU1x8302
             ' The table named by Var_Table is selected in the Navigation Pane (third argument
             ' True). PreTest checks the same resource key with isObjectExist and IsValidMode,
             ' so the two must name the same table.
-            DirectCast(My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Access._Application).DoCmd.SelectObject( _
+            My.Component.ApplicationManager.Application.DoCmd.SelectObject( _
                 Microsoft.Office.Interop.Access.AcObjectType.acTable, My.Component.Resources.AuResources.GetStringValue("Var_Table"), _
                 True)
 
@@ -348,7 +348,7 @@ Class AU1x8302
         Try
             ' Test de l'unité attribuée
 
-            If Not DirectCast(My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Access._Application).CommandBars.GetPressedMso("DatabaseObjectDependencies") Then
+            If Not My.Component.ApplicationManager.Application.CommandBars.GetPressedMso("DatabaseObjectDependencies") Then
                 ' The Object Dependencies toggle is not pressed, so the learner gets the
                 ' Html_Response_SRF message and Score is never assigned on this path. The
                 ' state is still Ok, because a wrong answer is a graded outcome and not a

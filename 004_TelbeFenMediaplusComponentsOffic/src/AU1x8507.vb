@@ -160,7 +160,7 @@ Friend Class AU1x8507
             TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileSystem.FileCopy(folderInfos, False)
 
             ' Ouverture de la base de données uniquement en mode exclusif
-            CType(My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Access.Application) _
+            My.Component.ApplicationManager.Application _
                                 .OpenCurrentDatabase(Paths.Item("File_DestinationName_1"), False)
 
             My.Component.Init.FinalTasks()
@@ -203,14 +203,14 @@ Friend Class AU1x8507
             End If
 
             'Ouverture du rapport et changement de mode
-            CType(My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Access.Application) _
+            My.Component.ApplicationManager.Application _
                             .DoCmd.SelectObject(Microsoft.Office.Interop.Access.AcObjectType.acReport,
                             My.Component.Resources.AuResources.GetStringValue("var_ReportClientsDep_Name"), True)
             'ouvrir le rapport en mode design
             initFieldTable = common.getFields(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), Tools.Common.paramField.name, True)
             ' The report is opened in design view. PreTest later requires it to be open,
             ' activated and in a valid mode.
-            CType(My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Access.Application) _
+            My.Component.ApplicationManager.Application _
                 .DoCmd.OpenReport(My.Component.Resources.AuResources.GetStringValue("var_ReportClientsDep_Name"), AcView.acViewDesign, , , AcWindowMode.acWindowNormal)
 
             'value<> -1 it indicates that the key already exists  , if it is equal to one of the value below we disable customMargin 
@@ -385,7 +385,7 @@ Friend Class AU1x8507
         Try
             ' The report is looked up by name in the open Reports collection, which relies on
             ' InitComplete having opened it.
-            Dim activeReport As Microsoft.Office.Interop.Access.Report = CType(My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Access.Application).Reports(My.Component.Resources.AuResources.GetStringValue("var_ReportClientsDep_Name"))
+            Dim activeReport As Microsoft.Office.Interop.Access.Report = My.Component.ApplicationManager.Application.Reports(My.Component.Resources.AuResources.GetStringValue("var_ReportClientsDep_Name"))
             Dim Var_TopMargin1 As Integer
             Dim Var_TopMargin2 As Integer
             Dim Var_BottomMargin1 As Integer
@@ -571,7 +571,7 @@ Friend Class AU1x8507
         Dim i As Integer
         Dim section As Microsoft.Office.Interop.Access.Section
         Try
-            Dim activeReport As Microsoft.Office.Interop.Access.Report = CType(My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Access.Application).Reports(nameReport)
+            Dim activeReport As Microsoft.Office.Interop.Access.Report = My.Component.ApplicationManager.Application.Reports(nameReport)
             For i = 0 To 8
                 section = activeReport.Section(i)
             Next i

@@ -144,7 +144,7 @@ Friend Class AU1x8612
 
             ' Opens the copied database in the working folder. Later steps check for this same
             ' path.
-            CType(My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Access._Application).OpenCurrentDatabase(Paths.Item("File_DestinationName_1"))
+            My.Component.ApplicationManager.Application.OpenCurrentDatabase(Paths.Item("File_DestinationName_1"))
 
             My.Component.Init.FinalTasks()
 
@@ -179,14 +179,14 @@ Friend Class AU1x8612
             End If
 
             ' Selects the query in the navigation pane before it is opened.
-            CType(My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Access._Application).DoCmd.SelectObject(Microsoft.Office.Interop.Access.AcObjectType.acQuery, My.Component.Resources.AuResources.GetStringValue("var_queryCompteDept_Name"), True)
+            My.Component.ApplicationManager.Application.DoCmd.SelectObject(Microsoft.Office.Interop.Access.AcObjectType.acQuery, My.Component.Resources.AuResources.GetStringValue("var_queryCompteDept_Name"), True)
 
             ' Au début, on sauvegarde l'état de la base (en écriture par exemple)
             initFieldTable = common.getFields(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), AssignedUnits.Tools.Common.paramField.name, True)
 
             ' The query opens in design view so the student can edit it. Test later requires
             ' it to be switched to datasheet view.
-            CType(My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Access._Application).DoCmd.OpenQuery(My.Component.Resources.AuResources.GetStringValue("var_queryCompteDept_Name"), Microsoft.Office.Interop.Access.AcView.acViewDesign, Microsoft.Office.Interop.Access.AcOpenDataMode.acEdit)
+            My.Component.ApplicationManager.Application.DoCmd.OpenQuery(My.Component.Resources.AuResources.GetStringValue("var_queryCompteDept_Name"), Microsoft.Office.Interop.Access.AcView.acViewDesign, Microsoft.Office.Interop.Access.AcOpenDataMode.acEdit)
 
             tstReadyState = My.Component.InitComplete.FinalTasks()
             If tstReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
@@ -344,7 +344,7 @@ Friend Class AU1x8612
 
             ' The SQL is read from the QueryDef in the current database, not from the open
             ' design window.
-            myQueryDef = CType(My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Access._Application).CurrentDb().QueryDefs(My.Component.Resources.AuResources.GetStringValue("var_queryCompteDept_Name"))
+            myQueryDef = My.Component.ApplicationManager.Application.CurrentDb().QueryDefs(My.Component.Resources.AuResources.GetStringValue("var_queryCompteDept_Name"))
 
             ' Accepts the count written on the table-qualified code field or on the bare
             ' field. The comparison runs on lowercased, reformatted SQL, so case in the saved
@@ -432,14 +432,14 @@ Friend Class AU1x8612
             End If
 
             'Vérifier que la requête s'ouvre en mode feuille de données
-            If CType(My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Access._Application).CurrentData.AllQueries.Item(My.Component.Resources.AuResources.GetStringValue("var_queryCompteDept_Name")).CurrentView <> Microsoft.Office.Interop.Access.AcCurrentView.acCurViewDatasheet Then
+            If My.Component.ApplicationManager.Application.CurrentData.AllQueries.Item(My.Component.Resources.AuResources.GetStringValue("var_queryCompteDept_Name")).CurrentView <> Microsoft.Office.Interop.Access.AcCurrentView.acCurViewDatasheet Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
                 Return New AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             ' Values are read from whichever datasheet is active. PreTest has already required
             ' the query to be open and activated.
-            Dim formDataSheet As Microsoft.Office.Interop.Access.Form = CType(My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Access._Application).Screen.ActiveDatasheet
+            Dim formDataSheet As Microsoft.Office.Interop.Access.Form = My.Component.ApplicationManager.Application.Screen.ActiveDatasheet
 
             Dim tempControls As New List(Of Microsoft.Office.Interop.Access.Control)
 

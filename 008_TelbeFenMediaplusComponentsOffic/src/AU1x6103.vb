@@ -151,7 +151,7 @@ Friend Class AU1x6103
 
             ' Opens the copied file, not the source, with Exclusive False and no password, so
             ' the source file is never changed.
-            CType(My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Access._Application).OpenCurrentDatabase(Me.Paths("File_DestinationName_1"), False, "")
+            My.Component.ApplicationManager.Application.OpenCurrentDatabase(Me.Paths("File_DestinationName_1"), False, "")
 
             ' Taches finales
             My.Component.Init.FinalTasks()
@@ -194,8 +194,8 @@ Friend Class AU1x6103
             End If
 
             'provoquer l'ouverture du formulaires
-            CType(My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Access._Application).DoCmd.SelectObject(Microsoft.Office.Interop.Access.AcObjectType.acForm, My.Component.Resources.AuResources.GetStringValue("Var_Form"), True)
-            CType(My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Access._Application).DoCmd.OpenForm(My.Component.Resources.AuResources.GetStringValue("Var_Form"))
+            My.Component.ApplicationManager.Application.DoCmd.SelectObject(Microsoft.Office.Interop.Access.AcObjectType.acForm, My.Component.Resources.AuResources.GetStringValue("Var_Form"), True)
+            My.Component.ApplicationManager.Application.DoCmd.OpenForm(My.Component.Resources.AuResources.GetStringValue("Var_Form"))
 
             ' The field list is captured here, right after the copied database opens and
             ' before the learner edits it. Test uses it as the reference that the response
@@ -326,7 +326,7 @@ Friend Class AU1x6103
                 ' The initial table is looked for by name, ignoring case. If it still exists,
                 ' the score is 0 and the test stops at once, even if the response table was
                 ' already found.
-                If CType(CType(My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Access._Application).CurrentDb().TableDefs(i), Microsoft.Office.Interop.Access.Dao.TableDef).Name.ToLower() = My.Component.Resources.AuResources.GetStringValue("Var_NameInitTable").ToLower() Then
+                If CType(My.Component.ApplicationManager.Application.CurrentDb().TableDefs(i), Microsoft.Office.Interop.Access.Dao.TableDef).Name.ToLower() = My.Component.Resources.AuResources.GetStringValue("Var_NameInitTable").ToLower() Then
                     result.Score = 0
                     result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
                     Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_A")
@@ -334,8 +334,8 @@ Friend Class AU1x6103
                     ' the grade is carried in result.
                     Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
-                If CType(CType(My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Access._Application).CurrentDb().TableDefs(i), Microsoft.Office.Interop.Access.Dao.TableDef).Name.ToLower() = My.Component.Resources.AuResources.GetStringValue("Var_NameEndTable").ToLower() Then
-                    responseTable = CType(My.Component.ApplicationManager.Application, Microsoft.Office.Interop.Access._Application).CurrentDb().TableDefs(i)
+                If CType(My.Component.ApplicationManager.Application.CurrentDb().TableDefs(i), Microsoft.Office.Interop.Access.Dao.TableDef).Name.ToLower() = My.Component.Resources.AuResources.GetStringValue("Var_NameEndTable").ToLower() Then
+                    responseTable = My.Component.ApplicationManager.Application.CurrentDb().TableDefs(i)
                 End If
             Next
 

@@ -758,7 +758,7 @@ Friend Class AU1x8508
         Dim source As String
 
         Try
-            source = CType(group.ControlSource, String)
+            source = group.ControlSource
             TraceHelp.FinTrace(Me.GetType.ToString, "hasControlSource", "True")
             Return True
         Catch Err As Exception

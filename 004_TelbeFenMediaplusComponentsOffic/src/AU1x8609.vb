@@ -271,7 +271,7 @@ Friend Class AU1x8609
             ' on sélectionne la table "compteurDept"
             ' Commande DBEngine.SelectObject
             '*************************************************
-            My.Component.ApplicationManager.Application.DoCmd.SelectObject(Microsoft.Office.Interop.Access.AcObjectType.acQuery, CStr(My.Component.Resources.AuResources.GetStringValue("var_queryCompteDept_Name")), True)
+            My.Component.ApplicationManager.Application.DoCmd.SelectObject(Microsoft.Office.Interop.Access.AcObjectType.acQuery, My.Component.Resources.AuResources.GetStringValue("var_queryCompteDept_Name"), True)
 
             '*************************************************
             ' on initialise la liste des champs initiaux

@@ -158,7 +158,7 @@ Friend Class AU1x8614
                                                        .DestinationFolder = Paths.WorkingFolder}
             ' Source and destination names come from resources. The destination key must match the
             ' one passed to Paths.Item when the copy is opened and later checked and closed.
-            fileInfos = New FileInfos(CType(My.Component.Resources.AuResources.GetStringValue("File_SourceName_1"), String), CType(My.Component.Resources.AuResources.GetStringValue("File_DestinationName_1"), String))
+            fileInfos = New FileInfos(My.Component.Resources.AuResources.GetStringValue("File_SourceName_1"), My.Component.Resources.AuResources.GetStringValue("File_DestinationName_1"))
 
             folderInfos.FileInfosList.Add(fileInfos)
             FileSystem.FileCopy(folderInfos, False)
@@ -197,10 +197,10 @@ Friend Class AU1x8614
             End If
 
             'Initialise le contexte du fichier
-            My.Component.ApplicationManager.Application.DoCmd.SelectObject(Microsoft.Office.Interop.Access.AcObjectType.acQuery, CType(My.Component.Resources.AuResources.GetStringValue("var_QuerySelect"), String), True)
+            My.Component.ApplicationManager.Application.DoCmd.SelectObject(Microsoft.Office.Interop.Access.AcObjectType.acQuery, My.Component.Resources.AuResources.GetStringValue("var_QuerySelect"), True)
 
             'Initialise la liste initFieldclientsTable : 
-            initFieldClientsTable = common.getFields(CType(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), String), Tools.Common.paramField.name, True)
+            initFieldClientsTable = common.getFields(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), Tools.Common.paramField.name, True)
             'Tâches finales
             enuRetour = My.Component.InitComplete.FinalTasks()
             If enuRetour.ReadyState <> EnuReadyState.Ok Then
@@ -245,7 +245,7 @@ Friend Class AU1x8614
 
 
             'On teste si la Table Clients existe ? 
-            enuRetour = My.Component.PreTest.isObjectExist(CType(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), String), Microsoft.Office.Interop.Access.AcObjectType.acTable)
+            enuRetour = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
             If enuRetour.ReadyState <> EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return enuRetour
@@ -259,14 +259,14 @@ Friend Class AU1x8614
             End If
 
             'Vérifie le mode d'affichage 
-            enuRetour = My.Component.PreTest.IsValidMode(CType(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), String), Microsoft.Office.Interop.Access.AcObjectType.acTable)
+            enuRetour = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
             If enuRetour.ReadyState <> EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return enuRetour
             End If
 
             'Teste si la structure de la table n'a pas été modifiée
-            enuRetour = My.Component.PreTest.FieldTableOK(CType(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), String), initFieldClientsTable)
+            enuRetour = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), initFieldClientsTable)
             ' Compares the current field names with the list captured in InitComplete.
             If enuRetour.ReadyState <> EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
@@ -320,7 +320,7 @@ Friend Class AU1x8614
             ' A wrong answer is still an OK ReadyState. The outcome is carried by result.Message,
             ' never by the returned state.
             If listeQuery1.Count = 0 Then
-                result.Message = CType(My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF"), String)
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
                 Return New ReadyState(EnuReadyState.Ok)
             End If
@@ -342,7 +342,7 @@ Friend Class AU1x8614
             Next
 
             If listeQuery2.Count = 0 Then
-                result.Message = CType(My.Component.Resources.AuResources.GetStringValue("Html_Response_B"), String)
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
                 Return New ReadyState(EnuReadyState.Ok)
             End If
@@ -356,13 +356,13 @@ Friend Class AU1x8614
                 ' The query is kept only if its condition mentions none of these seven fields.
                 ' Because each test is a substring match, a longer name that contains one of them
                 ' also excludes the query.
-                If condition.ToLower.Contains(CType(My.Component.Resources.AuResources.GetStringValue("var_fieldCodeCli_Name"), String).ToLower()) = False And condition.ToLower.Contains(CType(My.Component.Resources.AuResources.GetStringValue("var_fieldTitre_Name"), String).ToLower()) = False And condition.ToLower.Contains(CType(My.Component.Resources.AuResources.GetStringValue("var_fieldCp_Name"), String).ToLower()) = False And condition.ToLower.Contains(CType(My.Component.Resources.AuResources.GetStringValue("var_fieldTown_Name"), String).ToLower()) = False And condition.ToLower.Contains(CType(My.Component.Resources.AuResources.GetStringValue("var_fieldDepartement_Name"), String).ToLower()) = False And condition.ToLower.Contains(CType(My.Component.Resources.AuResources.GetStringValue("var_fieldDate_Name"), String).ToLower()) = False And condition.ToLower.Contains(CType(My.Component.Resources.AuResources.GetStringValue("var_fieldObservations_Name"), String).ToLower()) = False Then
+                If condition.ToLower.Contains(My.Component.Resources.AuResources.GetStringValue("var_fieldCodeCli_Name").ToLower()) = False And condition.ToLower.Contains(My.Component.Resources.AuResources.GetStringValue("var_fieldTitre_Name").ToLower()) = False And condition.ToLower.Contains(My.Component.Resources.AuResources.GetStringValue("var_fieldCp_Name").ToLower()) = False And condition.ToLower.Contains(My.Component.Resources.AuResources.GetStringValue("var_fieldTown_Name").ToLower()) = False And condition.ToLower.Contains(My.Component.Resources.AuResources.GetStringValue("var_fieldDepartement_Name").ToLower()) = False And condition.ToLower.Contains(My.Component.Resources.AuResources.GetStringValue("var_fieldDate_Name").ToLower()) = False And condition.ToLower.Contains(My.Component.Resources.AuResources.GetStringValue("var_fieldObservations_Name").ToLower()) = False Then
                     listeQuery3.Add(query)
                 End If
             Next
 
             If listeQuery3.Count = 0 Then
-                result.Message = CType(My.Component.Resources.AuResources.GetStringValue("Html_Response_C"), String)
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
                 Return New ReadyState(EnuReadyState.Ok)
             End If
@@ -377,13 +377,13 @@ Friend Class AU1x8614
                 ' Removes the lowercased table-name prefix so that qualified and unqualified
                 ' columns compare equal. For example, with a table named "Clients", "clients.nom"
                 ' becomes "nom".
-                theCondition = myQuery.formatSQLString(myQuery.getSQLCondition(query), False, False).ToLower.Replace(CType(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), String).ToLower() + ".", "")
+                theCondition = myQuery.formatSQLString(myQuery.getSQLCondition(query), False, False).ToLower.Replace(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name").ToLower() + ".", "")
 
                 ' Expected form with grouping on name then address. Form 2 below swaps the order,
                 ' so either grouping order is accepted. Both are built in lowercase to match
                 ' theCondition.
-                sqlCondition1 = "where " + CType(My.Component.Resources.AuResources.GetStringValue("var_fieldName_Name"), String).ToLower() + " in select " + CType(My.Component.Resources.AuResources.GetStringValue("var_fieldName_Name"), String).ToLower() + " from " + CType(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), String).ToLower() + " as tmp group by " + CType(My.Component.Resources.AuResources.GetStringValue("var_fieldName_Name"), String).ToLower() + "," + CType(My.Component.Resources.AuResources.GetStringValue("var_fieldAddress_Name"), String).ToLower() + " having count*>1 and " + CType(My.Component.Resources.AuResources.GetStringValue("var_fieldAddress_Name"), String).ToLower() + " = " + CType(My.Component.Resources.AuResources.GetStringValue("var_fieldAddress_Name"), String).ToLower()
-                sqlCondition2 = "where " + CType(My.Component.Resources.AuResources.GetStringValue("var_fieldAddress_Name"), String).ToLower() + " in select " + CType(My.Component.Resources.AuResources.GetStringValue("var_fieldAddress_Name"), String).ToLower() + " from " + CType(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), String).ToLower() + " as tmp group by " + CType(My.Component.Resources.AuResources.GetStringValue("var_fieldAddress_Name"), String).ToLower() + "," + CType(My.Component.Resources.AuResources.GetStringValue("var_fieldName_Name"), String).ToLower() + " having count*>1  and " + CType(My.Component.Resources.AuResources.GetStringValue("var_fieldName_Name"), String).ToLower() + " = " + CType(My.Component.Resources.AuResources.GetStringValue("var_fieldName_Name"), String).ToLower()
+                sqlCondition1 = "where " + My.Component.Resources.AuResources.GetStringValue("var_fieldName_Name").ToLower() + " in select " + My.Component.Resources.AuResources.GetStringValue("var_fieldName_Name").ToLower() + " from " + My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name").ToLower() + " as tmp group by " + My.Component.Resources.AuResources.GetStringValue("var_fieldName_Name").ToLower() + "," + My.Component.Resources.AuResources.GetStringValue("var_fieldAddress_Name").ToLower() + " having count*>1 and " + My.Component.Resources.AuResources.GetStringValue("var_fieldAddress_Name").ToLower() + " = " + My.Component.Resources.AuResources.GetStringValue("var_fieldAddress_Name").ToLower()
+                sqlCondition2 = "where " + My.Component.Resources.AuResources.GetStringValue("var_fieldAddress_Name").ToLower() + " in select " + My.Component.Resources.AuResources.GetStringValue("var_fieldAddress_Name").ToLower() + " from " + My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name").ToLower() + " as tmp group by " + My.Component.Resources.AuResources.GetStringValue("var_fieldAddress_Name").ToLower() + "," + My.Component.Resources.AuResources.GetStringValue("var_fieldName_Name").ToLower() + " having count*>1  and " + My.Component.Resources.AuResources.GetStringValue("var_fieldName_Name").ToLower() + " = " + My.Component.Resources.AuResources.GetStringValue("var_fieldName_Name").ToLower()
 
                 ' All spaces are stripped from both sides before comparing. Spacing differences,
                 ' including the double space in sqlCondition2, never affect the match, but the
@@ -399,7 +399,7 @@ Friend Class AU1x8614
             'Étape 4 :    4- Si elle(s) y est (sont) toutes les deux, A vous de jouer : Mettre 100
             If RequestOK = False Then
                 ' A failure at this final step reuses the same message as a failure at step 2.
-                result.Message = CType(My.Component.Resources.AuResources.GetStringValue("Html_Response_B"), String)
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
                 Return New ReadyState(EnuReadyState.Ok)
             End If

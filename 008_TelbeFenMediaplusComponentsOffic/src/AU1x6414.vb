@@ -179,13 +179,13 @@ Friend Class AU1x6414
             End If
             ' The report is selected in the navigation pane and then opened in design view,
             ' which is the view PreTest requires when it checks edit mode.
-            My.Component.ApplicationManager.Application.DoCmd.SelectObject(AcObjectType.acReport, CStr(My.Component.Resources.AuResources.GetStringValue("Var_Report")), True)
-            My.Component.ApplicationManager.Application.DoCmd.OpenReport(CStr(My.Component.Resources.AuResources.GetStringValue("Var_Report")), AcView.acViewDesign, , , AcWindowMode.acWindowNormal)
+            My.Component.ApplicationManager.Application.DoCmd.SelectObject(AcObjectType.acReport, My.Component.Resources.AuResources.GetStringValue("Var_Report"), True)
+            My.Component.ApplicationManager.Application.DoCmd.OpenReport(My.Component.Resources.AuResources.GetStringValue("Var_Report"), AcView.acViewDesign, , , AcWindowMode.acWindowNormal)
 
             ' This snapshot of the table's field names is taken before the learner edits
             ' anything. PreTest compares the current fields against it, so it must be filled
             ' before PreTest runs.
-            initFieldTable = commonTools.getFields(CStr(My.Component.Resources.AuResources.GetStringValue("Var_Table")), Tools.Common.paramField.name, True)
+            initFieldTable = commonTools.getFields(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Tools.Common.paramField.name, True)
 
             'Tâches finales
             lclReadyState = My.Component.InitComplete.FinalTasks()
@@ -229,25 +229,25 @@ Friend Class AU1x6414
                 Return lclReadyState
             End If
             '- 3e.b Control du fichier réponse: La table existe t'elle ? 
-            lclReadyState = My.Component.PreTest.isObjectExist(CStr(My.Component.Resources.AuResources.GetStringValue("Var_Table")), AcObjectType.acTable)
+            lclReadyState = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Table"), AcObjectType.acTable)
             If lclReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return lclReadyState
             End If
             '- 3e.c Control du fichier réponse: Le report existe  ? 
-            lclReadyState = My.Component.PreTest.isObjectExist(CStr(My.Component.Resources.AuResources.GetStringValue("Var_Report")), AcObjectType.acReport)
+            lclReadyState = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Report"), AcObjectType.acReport)
             If lclReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return lclReadyState
             End If
             '- 3e.d Control du fichier réponse: Le report est ouvert  ? 
-            lclReadyState = My.Component.PreTest.isObjectOpened(CStr(My.Component.Resources.AuResources.GetStringValue("Var_Report")), AcObjectType.acReport)
+            lclReadyState = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("Var_Report"), AcObjectType.acReport)
             If lclReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return lclReadyState
             End If
             '- 3e.e Control du fichier réponse: Le report est activé  ? 
-            lclReadyState = My.Component.PreTest.isObjectActivated(CStr(My.Component.Resources.AuResources.GetStringValue("Var_Report")), AcObjectType.acReport)
+            lclReadyState = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("Var_Report"), AcObjectType.acReport)
             If lclReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return lclReadyState
@@ -261,38 +261,38 @@ Friend Class AU1x6414
             End If
 
             ' -3e.g Contrôle du fichier réponse: la table est-elle dans un mode correct
-            lclReadyState = My.Component.PreTest.IsValidMode(CStr(My.Component.Resources.AuResources.GetStringValue("Var_Table")), AcObjectType.acTable)
+            lclReadyState = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Table"), AcObjectType.acTable)
             If lclReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return lclReadyState
             End If
             ' -3e.h Contrôle du fichier réponse: le report est-il dans un mode correct
-            lclReadyState = My.Component.PreTest.IsValidMode(CStr(My.Component.Resources.AuResources.GetStringValue("Var_Report")), AcObjectType.acReport)
+            lclReadyState = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Report"), AcObjectType.acReport)
             If lclReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return lclReadyState
             End If
 
             ' -3e.h Contrôle du fichier réponse: la source du report est-elle correcte
-            lclReadyState = My.Component.PreTest.SourceReportOK(CStr(My.Component.Resources.AuResources.GetStringValue("Var_Report")), CStr(My.Component.Resources.AuResources.GetStringValue("Var_Table")))
+            lclReadyState = My.Component.PreTest.SourceReportOK(My.Component.Resources.AuResources.GetStringValue("Var_Report"), My.Component.Resources.AuResources.GetStringValue("Var_Table"))
             If lclReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return lclReadyState
             End If
             ' -3e.h Contrôle du fichier réponse: la section de report existe-t-elle
-            lclReadyState = My.Component.PreTest.isSectionReportExist(CStr(My.Component.Resources.AuResources.GetStringValue("Var_Report")), AcSection.acGroupLevel1Header)
+            lclReadyState = My.Component.PreTest.isSectionReportExist(My.Component.Resources.AuResources.GetStringValue("Var_Report"), AcSection.acGroupLevel1Header)
             If lclReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return lclReadyState
             End If
             ' -3e.h Contrôle du fichier réponse: le contrôle existe-t-il
-            lclReadyState = My.Component.PreTest.isControlExist(CStr(My.Component.Resources.AuResources.GetStringValue("Var_Report")), AcSection.acGroupLevel1Header, CStr(My.Component.Resources.AuResources.GetStringValue("Var_TextBoxName")), AcControlType.acTextBox)
+            lclReadyState = My.Component.PreTest.isControlExist(My.Component.Resources.AuResources.GetStringValue("Var_Report"), AcSection.acGroupLevel1Header, My.Component.Resources.AuResources.GetStringValue("Var_TextBoxName"), AcControlType.acTextBox)
             If lclReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return lclReadyState
             End If
             ' -3e.k Contrôle du fichier réponse: les champs de la table existe-t-elle
-            lclReadyState = My.Component.PreTest.FieldTableOK(CStr(My.Component.Resources.AuResources.GetStringValue("Var_Table")), initFieldTable)
+            lclReadyState = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("Var_Table"), initFieldTable)
             If lclReadyState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return lclReadyState
@@ -334,11 +334,11 @@ Friend Class AU1x6414
         Try
             ' The Access Reports collection holds only open reports, so this lookup depends on
             ' PreTest having confirmed that the report is open, active and in design view.
-            onereport = My.Component.ApplicationManager.Application.Reports.Item(CStr(My.Component.Resources.AuResources.GetStringValue("Var_Report")))
+            onereport = My.Component.ApplicationManager.Application.Reports.Item(My.Component.Resources.AuResources.GetStringValue("Var_Report"))
             ' PreTest has already confirmed that the group level 1 header and the named text
             ' box exist, so these lookups are expected to succeed here.
             onesection = onereport.Section(AcSection.acGroupLevel1Header)
-            oneTextBox = CType(onesection.Controls(CStr(My.Component.Resources.AuResources.GetStringValue("Var_TextBoxName"))), Microsoft.Office.Interop.Access.TextBox)
+            oneTextBox = CType(onesection.Controls(My.Component.Resources.AuResources.GetStringValue("Var_TextBoxName")), Microsoft.Office.Interop.Access.TextBox)
             ' Access stores a control's Width in twips. The target is 3 cm on metric systems
             ' (3 × 567 = 1701 twips) and 1.25 in otherwise (1.25 × 1440 = 1800 twips). The
             ' system is chosen from the current Windows region, not from Access's own
@@ -352,7 +352,7 @@ Friend Class AU1x6414
             ' wrong-answer message is set, Score is not set to 100, and the method still
             ' returns Ok. The ReadyState only says the test ran; the grade travels in result.
             If oneTextBox.Width <> maximumValue Then
-                result.Message = CStr(My.Component.Resources.AuResources.GetStringValue("Html_Response_A"))
+                result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.enuReadyState.Ok)
             End If

@@ -478,7 +478,7 @@ Class AU1x6609
 			' The query is looked up by name with no check here. PreTest's isObjectExist on
 			' this query must pass first, because the DAO collection raises an error for an
 			' unknown name. That error would surface as AU1x6609_Test_Error.
-			Dim theQueryDef As Microsoft.Office.Interop.Access.Dao.QueryDef = My.Component.ApplicationManager.Application.CurrentDb.QueryDefs.Item(CType(My.Component.Resources.AuResources.GetStringValue("var_queryCompteDept_Name"), String))
+			Dim theQueryDef As Microsoft.Office.Interop.Access.Dao.QueryDef = My.Component.ApplicationManager.Application.CurrentDb.QueryDefs.Item(My.Component.Resources.AuResources.GetStringValue("var_queryCompteDept_Name"))
 
 			'****************************************************
 			'Test 1 :
@@ -505,7 +505,7 @@ Class AU1x6609
 			'Test 2 :
 			'Verifier que le 1er champ de la requete est un count de la table CLIENTS 'tbclient'
 			'****************************************************
-               If (Not myQuery.formatSQLString(CType(theQueryDef.SQL, String), True).ToLower.Contains(My.Component.Resources.AuResources.GetStringValue("var_fieldCodeCli_Name").ToLower & ") as ")) Then
+               If (Not myQuery.formatSQLString(theQueryDef.SQL, True).ToLower.Contains(My.Component.Resources.AuResources.GetStringValue("var_fieldCodeCli_Name").ToLower & ") as ")) Then
 				' No ") as " right after the code field means the field does not close a
 				' parenthesised expression with an alias. This gets the same message as a
 				' query with no columns.
@@ -518,7 +518,7 @@ Class AU1x6609
 			'Test 3 :
 			'Verifier que le champ CLIENTS.Codecli est un Count 
 			'****************************************************
-               Dim sqlString As String = myQuery.formatSQLString(CType(theQueryDef.SQL, String), False)
+               Dim sqlString As String = myQuery.formatSQLString(theQueryDef.SQL, False)
                ' The expected text has no parentheses and no space after count: count<field> as,
                ' or count<table>.<field> as. It can only match when formatSQLString with False
                ' yields that shape. Html_Response_C is given only when neither form is present.
@@ -538,7 +538,7 @@ Class AU1x6609
                ' Html_Response_D. The condition is tested raw here but formatted in the WHERE
                ' check below, so "<field>=" matches here only when getSQLCondition returns it
                ' with no space before "=".
-               If (sqlCondition.ToLower().Contains(My.Component.Resources.AuResources.GetStringValue("var_fieldDepartement_Name").ToLower() & "=") Or CType(theQueryDef.SQL, String).ToLower().Contains(My.Component.Resources.AuResources.GetStringValue("var_fieldDepartement_Name").ToLower() & ") as ")) Then
+               If (sqlCondition.ToLower().Contains(My.Component.Resources.AuResources.GetStringValue("var_fieldDepartement_Name").ToLower() & "=") Or theQueryDef.SQL.ToLower().Contains(My.Component.Resources.AuResources.GetStringValue("var_fieldDepartement_Name").ToLower() & ") as ")) Then
 				result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_D")
 				Tools.TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_D")
 				Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)

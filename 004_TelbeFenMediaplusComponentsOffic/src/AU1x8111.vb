@@ -349,7 +349,7 @@ Friend Class AU1x8111
             ' The hidden-column check runs first, so a hidden date column gets Html_Response_A
             ' even when the sort is right. Only the control named after Var_FieldDate is
             ' checked; other hidden columns are not seen here.
-            If DirectCast(CType(My.Component.ApplicationManager.Application.Screen.ActiveDatasheet, Microsoft.Office.Interop.Access._Form3).Controls(My.Component.Resources.AuResources.GetStringValue("Var_FieldDate")), Microsoft.Office.Interop.Access._Textbox).ColumnHidden Then
+            If DirectCast(My.Component.ApplicationManager.Application.Screen.ActiveDatasheet.Controls(My.Component.Resources.AuResources.GetStringValue("Var_FieldDate")), Microsoft.Office.Interop.Access._Textbox).ColumnHidden Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
                 ' A wrong answer still returns OkState and only sets a message. Score keeps
@@ -358,7 +358,7 @@ Friend Class AU1x8111
             End If
             ' A sort string that lacks the expected text entirely gets Html_Response_SRF. With
             ' table T and date field D, a sort of "[T].[X]" lands here.
-            If CType(My.Component.ApplicationManager.Application.Screen.ActiveDatasheet, Microsoft.Office.Interop.Access._Form3).OrderBy.IndexOf(OrderByField) = -1 Then
+            If My.Component.ApplicationManager.Application.Screen.ActiveDatasheet.OrderBy.IndexOf(OrderByField) = -1 Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
@@ -367,7 +367,7 @@ Friend Class AU1x8111
             ' This is reached only when the expected text is somewhere in OrderBy, so a
             ' mismatch means extra sort keys or extra text. For example, "[T].[D] DESC,
             ' [T].[X]" passes the IndexOf check but fails this one and gets Html_Response_C.
-            If CType(My.Component.ApplicationManager.Application.Screen.ActiveDatasheet, Microsoft.Office.Interop.Access._Form3).OrderBy <> OrderByField Then
+            If My.Component.ApplicationManager.Application.Screen.ActiveDatasheet.OrderBy <> OrderByField Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)

@@ -260,14 +260,14 @@ Friend Class AU1x8112
             strVille = "(" & My.Component.Resources.AuResources.GetStringValue("Var_Table") & "." & My.Component.Resources.AuResources.GetStringValue("Var_FieldVille")
 
             ' RECUPERATION DU FILTER
-            filter = DirectCast(My.Component.ApplicationManager.Application.Screen.ActiveDatasheet, acc._Form3).Filter.Replace("[", "").Replace("]", "")
+            filter = My.Component.ApplicationManager.Application.Screen.ActiveDatasheet.Filter.Replace("[", "").Replace("]", "")
 
             ' The learner's filter is accepted only if FilterOn is true and the filter
             ' mentions the town field with the table-qualified prefix. Otherwise the reply is
             ' SRF (no suitable filter). The returned state is still Ready, so the answer is
             ' scored rather than retried, and Score keeps the value given by New
             ' AssignedUnit.Result.
-            If DirectCast(My.Component.ApplicationManager.Application.Screen.ActiveDatasheet, acc._Form3).FilterOn = False OrElse filter.IndexOf(strVille) = -1 Then
+            If My.Component.ApplicationManager.Application.Screen.ActiveDatasheet.FilterOn = False OrElse filter.IndexOf(strVille) = -1 Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_SRF")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)

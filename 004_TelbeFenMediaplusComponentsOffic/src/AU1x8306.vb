@@ -638,14 +638,14 @@ Friend Class AU1x8306
 
             'si le sous formulaire n'est pas ouvert
             If Not IsOpen Then
-                For i As Integer = 0 To CType(My.Component.ApplicationManager.Application.Forms(formName), AccessInterop.Form).Controls.Count - 1
-                    If (TypeOf CType(My.Component.ApplicationManager.Application.Forms(formName), AccessInterop.Form).Controls(i) Is AccessInterop.SubForm) AndAlso CType(CType(My.Component.ApplicationManager.Application.Forms(formName), AccessInterop.Form).Controls(i), AccessInterop.SubForm).Name.ToLower = subFormName.ToLower Then
+                For i As Integer = 0 To My.Component.ApplicationManager.Application.Forms(formName).Controls.Count - 1
+                    If (TypeOf My.Component.ApplicationManager.Application.Forms(formName).Controls(i) Is AccessInterop.SubForm) AndAlso CType(My.Component.ApplicationManager.Application.Forms(formName).Controls(i), AccessInterop.SubForm).Name.ToLower = subFormName.ToLower Then
                         BoolOK = True
                         ' When the control's SourceObject starts with Var_Report, the record
                         ' source is not checked. BoolOK stays True, so the standalone form is
                         ' not opened either.
-                        If Not CType(CType(My.Component.ApplicationManager.Application.Forms(formName), AccessInterop.Form).Controls(i), AccessInterop.SubForm).SourceObject.ToLower.StartsWith(My.Component.Resources.AuResources.GetStringValue("Var_Report").ToLower()) Then
-                            If CType(CType(My.Component.ApplicationManager.Application.Forms(formName), AccessInterop.Form).Controls(i), AccessInterop.SubForm).Form.RecordSource.ToLower = sourceSubForm.ToLower Then
+                        If Not CType(My.Component.ApplicationManager.Application.Forms(formName).Controls(i), AccessInterop.SubForm).SourceObject.ToLower.StartsWith(My.Component.Resources.AuResources.GetStringValue("Var_Report").ToLower()) Then
+                            If CType(My.Component.ApplicationManager.Application.Forms(formName).Controls(i), AccessInterop.SubForm).Form.RecordSource.ToLower = sourceSubForm.ToLower Then
                                 Exit For
                             Else
                                 TraceHelp.FinTrace(Me.GetType().ToString(), "SourceSubFormOK", "ShowDialogAndStartAgain") 'OK
@@ -660,7 +660,7 @@ Friend Class AU1x8306
                     'Ouvrir le sous-formulaire
                     My.Component.ApplicationManager.Application.DoCmd.OpenForm(My.Component.Resources.AuResources.GetStringValue("Var_SubForm"))
 
-                    If Not CType(My.Component.ApplicationManager.Application.Forms(My.Component.Resources.AuResources.GetStringValue("Var_SubForm")), AccessInterop.Form).RecordSource.ToLower() = sourceSubForm.ToLower() Then
+                    If Not My.Component.ApplicationManager.Application.Forms(My.Component.Resources.AuResources.GetStringValue("Var_SubForm")).RecordSource.ToLower() = sourceSubForm.ToLower() Then
                         TraceHelp.FinTrace(Me.GetType().ToString(), "SourceSubFormOK", "ShowDialogAndStartAgain") 'OK
                         Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ko, mesgBoxContent)
                     End If
@@ -746,8 +746,8 @@ Friend Class AU1x8306
                     IsOpen = True
                     ' The form is indexed by subFormName here, not by i. The match at i only
                     ' decides whether its controls are read.
-                    For j As Integer = 0 To CType(My.Component.ApplicationManager.Application.Forms(subFormName), AccessInterop.Form).Controls.Count - 1
-                        ctl = CType(My.Component.ApplicationManager.Application.Forms(subFormName), AccessInterop.Form).Controls(j)
+                    For j As Integer = 0 To My.Component.ApplicationManager.Application.Forms(subFormName).Controls.Count - 1
+                        ctl = My.Component.ApplicationManager.Application.Forms(subFormName).Controls(j)
                         tmplist.Add({ctl.Name, ctl.GetType.Name})
                     Next
 
@@ -757,15 +757,15 @@ Friend Class AU1x8306
             'Si le sous formulaire n'est pas ouvert
             If Not IsOpen Then
                 'Vérifie si le sous-formulaire existe
-                For i As Integer = 0 To CType(My.Component.ApplicationManager.Application.Forms(formName), AccessInterop.Form).Controls.Count - 1
-                    If (TypeOf CType(My.Component.ApplicationManager.Application.Forms(formName), AccessInterop.Form).Controls(i) Is AccessInterop.SubForm) Then
+                For i As Integer = 0 To My.Component.ApplicationManager.Application.Forms(formName).Controls.Count - 1
+                    If (TypeOf My.Component.ApplicationManager.Application.Forms(formName).Controls(i) Is AccessInterop.SubForm) Then
                         ' Both Name and SourceObject must match. A SubForm control with
                         ' another name or showing another object is ignored, and the fallback
                         ' then opens the form on its own.
-                        If CType(CType(My.Component.ApplicationManager.Application.Forms(formName), AccessInterop.Form).Controls(i), AccessInterop.SubForm).Name.ToLower = subFormName.ToLower AndAlso CType(CType(My.Component.ApplicationManager.Application.Forms(formName), AccessInterop.Form).Controls(i), AccessInterop.SubForm).SourceObject.ToLower = subFormName.ToLower Then
+                        If CType(My.Component.ApplicationManager.Application.Forms(formName).Controls(i), AccessInterop.SubForm).Name.ToLower = subFormName.ToLower AndAlso CType(My.Component.ApplicationManager.Application.Forms(formName).Controls(i), AccessInterop.SubForm).SourceObject.ToLower = subFormName.ToLower Then
                             BoolOk = True
-                            For j As Integer = 0 To CType(CType(My.Component.ApplicationManager.Application.Forms(formName), AccessInterop.Form).Controls(i), AccessInterop.SubForm).Form.Controls.Count - 1
-                                ctl = CType(CType(My.Component.ApplicationManager.Application.Forms(formName), AccessInterop.Form).Controls(i), AccessInterop.SubForm).Form.Controls(j)
+                            For j As Integer = 0 To CType(My.Component.ApplicationManager.Application.Forms(formName).Controls(i), AccessInterop.SubForm).Form.Controls.Count - 1
+                                ctl = CType(My.Component.ApplicationManager.Application.Forms(formName).Controls(i), AccessInterop.SubForm).Form.Controls(j)
                                 tmplist.Add({ctl.Name, ctl.GetType.Name})
                             Next
                         End If
@@ -775,8 +775,8 @@ Friend Class AU1x8306
                     'l'ouvrir le sous-formulaire
                     My.Component.ApplicationManager.Application.DoCmd.OpenForm(My.Component.Resources.AuResources().GetStringValue("Var_SubForm"))
 
-                    For i As Integer = 0 To CType(My.Component.ApplicationManager.Application.Forms(subFormName), AccessInterop.Form).Controls.Count - 1
-                        ctl = CType(My.Component.ApplicationManager.Application.Forms(subFormName), AccessInterop.Form).Controls(i)
+                    For i As Integer = 0 To My.Component.ApplicationManager.Application.Forms(subFormName).Controls.Count - 1
+                        ctl = My.Component.ApplicationManager.Application.Forms(subFormName).Controls(i)
                         tmplist.Add({ctl.Name, ctl.GetType.Name})
                     Next
                 End If

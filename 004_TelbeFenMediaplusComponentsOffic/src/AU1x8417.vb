@@ -367,7 +367,7 @@ Friend Class AU1x8417
             ' to _Report3 to reach the group level 1 header section, and the control is found by
             ' name. If the report, section or control is missing, the call throws, and the error
             ' is wrapped below with the test error number.
-            Line = (CType(CType(My.Component.ApplicationManager.Application.Reports.Item(My.Component.Resources.AuResources.GetStringValue("Var_Report")), Microsoft.Office.Interop.Access._Report3).Section(Microsoft.Office.Interop.Access.AcSection.acGroupLevel1Header), Microsoft.Office.Interop.Access._Section).Controls.Item(My.Component.Resources.AuResources.GetStringValue("Var_ControlName")))
+            Line = (CType(My.Component.ApplicationManager.Application.Reports.Item(My.Component.Resources.AuResources.GetStringValue("Var_Report")).Section(Microsoft.Office.Interop.Access.AcSection.acGroupLevel1Header), Microsoft.Office.Interop.Access._Section).Controls.Item(My.Component.Resources.AuResources.GetStringValue("Var_ControlName")))
             ' In Access, BorderWidth counts points from 0 (hairline) to 6, so the expected value 2
             ' means a 2 pt line. Width is checked before colour, so a line that is wrong on both
             ' counts gets only the width message.

@@ -359,7 +359,7 @@ Friend Class AU1x8419 : Inherits AssignedUnitModel
             ' requires it to be open, active and in design view. The cast to _Report3 exposes
             ' Section, and the group level 1 header must exist, as isSectionReportExist
             ' checked.
-            mSection = CType(CType(My.Component.ApplicationManager.Application.Reports(My.Component.Resources.AuResources.GetStringValue("Var_Report")), Microsoft.Office.Interop.Access._Report3).Section(Microsoft.Office.Interop.Access.AcSection.acGroupLevel1Header), Microsoft.Office.Interop.Access.Section)
+            mSection = CType(My.Component.ApplicationManager.Application.Reports(My.Component.Resources.AuResources.GetStringValue("Var_Report")).Section(Microsoft.Office.Interop.Access.AcSection.acGroupLevel1Header), Microsoft.Office.Interop.Access.Section)
             ' Both controls are fetched from that header section by name. If a control is
             ' missing or of another type, the CType calls throw, and the error is wrapped as
             ' test_error. The isControlExist checks in PreTest guard against this.

@@ -321,7 +321,7 @@ Friend Class AU1x6108
         Try
 
             ' Test 1 : Vérification que la date de commande n'est pas masquée
-            If CType(CType(My.Component.ApplicationManager.Application.Screen.ActiveDatasheet, Microsoft.Office.Interop.Access.Form).Controls _
+            If CType(My.Component.ApplicationManager.Application.Screen.ActiveDatasheet.Controls _
                     (My.Component.Resources.AuResources.GetStringValue("Var_FieldDate")), Microsoft.Office.Interop.Access.TextBox).ColumnHidden = True Then
 
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
@@ -337,7 +337,7 @@ Friend Class AU1x6108
             End If
 
             ' Test 3 : Vérification que l'enregistrement en cours est celui attendu
-            If CType(My.Component.ApplicationManager.Application.Screen.ActiveDatasheet, Microsoft.Office.Interop.Access.Form).CurrentRecord <> CInt(My.Component.Resources.AuResources.GetStringValue("Var_Number")) Then
+            If My.Component.ApplicationManager.Application.Screen.ActiveDatasheet.CurrentRecord <> CInt(My.Component.Resources.AuResources.GetStringValue("Var_Number")) Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
                 Return New ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
@@ -432,14 +432,14 @@ Friend Class AU1x6108
         Tools.TraceHelp.DebutTrace(Me.GetType.ToString, "ModifDataSheet")
         Try
             'Détection d'un TRI ou d'un FILTRAGE
-            If CType(My.Component.ApplicationManager.Application.Screen.ActiveDatasheet, Microsoft.Office.Interop.Access.Form).OrderByOn Or CType(My.Component.ApplicationManager.Application.Screen.ActiveDatasheet, Microsoft.Office.Interop.Access.Form).FilterOn Then
+            If My.Component.ApplicationManager.Application.Screen.ActiveDatasheet.OrderByOn Or My.Component.ApplicationManager.Application.Screen.ActiveDatasheet.FilterOn Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "ModifDataSheet", "True")
                 Return True
             End If
             objRecordset = oApplication.CurrentDb.OpenRecordset(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.Dao.RecordsetTypeEnum.dbOpenTable)
 
             'positionnement sur l'enregistrement sélectionné
-            objRecordset.Move(CType(My.Component.ApplicationManager.Application.Screen.ActiveDatasheet, Microsoft.Office.Interop.Access.Form).SelTop - 1)
+            objRecordset.Move(My.Component.ApplicationManager.Application.Screen.ActiveDatasheet.SelTop - 1)
 
             'Vérification que la date de la commande est renseignée
             If Not IsDBNull(objRecordset.Fields(initFieldTable(7)).Value) Then
@@ -450,7 +450,7 @@ Friend Class AU1x6108
             End If
 
             ' Vérification selon que l'enregistrement en cours est celui attendu ou non
-            If CType(My.Component.ApplicationManager.Application.Screen.ActiveDatasheet, Microsoft.Office.Interop.Access.Form).CurrentRecord <> CInt(My.Component.Resources.AuResources.GetStringValue("Var_Number")) Then
+            If My.Component.ApplicationManager.Application.Screen.ActiveDatasheet.CurrentRecord <> CInt(My.Component.Resources.AuResources.GetStringValue("Var_Number")) Then
 
                 'Enregistrement différent
                 If dateCommande.Day = 10 And dateCommande.Month = 10 And dateCommande.Year = CInt(My.Component.Resources.AuResources.GetStringValue("Var_DateYear")) Then

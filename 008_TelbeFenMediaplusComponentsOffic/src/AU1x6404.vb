@@ -403,7 +403,7 @@ Friend Class AU1x6404
 
             ' Access's Forms collection lists only open forms. PreTest has already required
             ' this form to be open.
-            oForm = CType(My.Component.ApplicationManager.Application.Forms(My.Component.Resources.AuResources.GetStringValue("Var_Form")), Microsoft.Office.Interop.Access.Form)
+            oForm = My.Component.ApplicationManager.Application.Forms(My.Component.Resources.AuResources.GetStringValue("Var_Form"))
 
             'On test le nombre de groupe d'option
             nbOptionGroup = countOptionGroup(oForm, oOptionGroup)

@@ -450,7 +450,7 @@ Friend Class AU1x6502
             End If
 
             '--- verif si l'etat clients est en aperçu avant impression
-            If CType(My.Component.ApplicationManager.Application.Reports.Item((My.Component.Resources.AuResources.GetStringValue("var_reportClients_Name"))), Microsoft.Office.Interop.Access._Report3).CurrentView <> Microsoft.Office.Interop.Access.AcCurrentView.acCurViewPreview Then
+            If My.Component.ApplicationManager.Application.Reports.Item((My.Component.Resources.AuResources.GetStringValue("var_reportClients_Name"))).CurrentView <> Microsoft.Office.Interop.Access.AcCurrentView.acCurViewPreview Then
                 ' CurrentView 5 is acCurViewPreview. InitComplete opens the report in layout view,
                 ' so the learner passes only after switching it to print preview. Like the branch
                 ' above, this returns Accept with a hint message, because Accept here means the

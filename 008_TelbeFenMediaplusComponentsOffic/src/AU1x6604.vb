@@ -390,7 +390,7 @@ Friend Class AU1x6604
                 'Test sur les fields si ce n'est pas la meme que pas avant   on arrete et on dit QUE les ajouts de champs ne sont pas corrects 
                 'Recuperes la query et verifie le count avec la fonction   "count" du grid de donné pourtrouver le nomre de colonnes 
 
-                If CType(My.Component.ApplicationManager.Application.Screen.ActiveDatasheet, Microsoft.Office.Interop.Access.Form).Controls.Count <> myQuery.getFields(MyQueryDef).Count Then
+                If My.Component.ApplicationManager.Application.Screen.ActiveDatasheet.Controls.Count <> myQuery.getFields(MyQueryDef).Count Then
                     result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                     TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
                     Return New ReadyState(ReadyState.EnuReadyState.Ok)

@@ -153,7 +153,7 @@ Class AU1x8211
             'get the table fields
             InitFieldTable = oCommon.getFields(My.Component.Resources.AuResources.GetStringValue("var_tableArticles_Name"), Tools.Common.paramField.name, True)
             'get the countrecord in articles table
-            countRecord = CType(My.Component.ApplicationManager.Application.CurrentDb.TableDefs(My.Component.Resources.AuResources.GetStringValue("var_tableArticles_Name")), Microsoft.Office.Interop.Access.Dao._TableDef).RecordCount
+            countRecord = My.Component.ApplicationManager.Application.CurrentDb.TableDefs(My.Component.Resources.AuResources.GetStringValue("var_tableArticles_Name")).RecordCount
             'All the final task
             oReadyState = My.Component.InitComplete.FinalTasks()
             If oReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then

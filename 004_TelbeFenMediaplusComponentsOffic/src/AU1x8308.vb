@@ -355,7 +355,7 @@ Class AU1x8308
             ' Grading rests on two record counts. The table named by Var_TableCommandes must
             ' hold exactly 25 records. Any other count gives the Html_Response_SRF message,
             ' and the second table is not read.
-            If CType(My.Component.ApplicationManager.Application.CurrentDb.TableDefs(My.Component.Resources.AuResources.GetStringValue("Var_TableCommandes")), Microsoft.Office.Interop.Access.Dao.TableDef).RecordCount <> 25 Then
+            If My.Component.ApplicationManager.Application.CurrentDb.TableDefs(My.Component.Resources.AuResources.GetStringValue("Var_TableCommandes")).RecordCount <> 25 Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_SRF")
                 ' A wrong answer still returns Ok, because it is a graded result and not a
@@ -366,7 +366,7 @@ Class AU1x8308
             ' This check runs only once the first table has exactly 25 records. So a learner
             ' wrong on both tables sees only the Html_Response_SRF message. The table named by
             ' Var_TableLignesCommandes must hold exactly 34 records.
-            If CType(My.Component.ApplicationManager.Application.CurrentDb.TableDefs(My.Component.Resources.AuResources.GetStringValue("Var_TableLignesCommandes")), Microsoft.Office.Interop.Access.Dao.TableDef).RecordCount <> 34 Then
+            If My.Component.ApplicationManager.Application.CurrentDb.TableDefs(My.Component.Resources.AuResources.GetStringValue("Var_TableLignesCommandes")).RecordCount <> 34 Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_B")
                 Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)

@@ -447,7 +447,7 @@ Friend Class AU1x6606
             ' QueryDefs looks the query up by name and throws if it is missing. PreTest checks
             ' that it exists, is a select query, uses the right source table and has the date
             ' and town fields before Test runs.
-            Dim curDB As Dao.Database = CType(My.Component.ApplicationManager.Application.CurrentDb, Dao.Database)
+            Dim curDB As Dao.Database = My.Component.ApplicationManager.Application.CurrentDb
             Dim QueryDef As Dao.QueryDef = curDB.QueryDefs(My.Component.Resources.AuResources.GetStringValue("var_queryClients_Name"))
             ' All later checks work on this single string. They assume comparison operators
             ' have no surrounding spaces, text values are in double quotes, and criteria are

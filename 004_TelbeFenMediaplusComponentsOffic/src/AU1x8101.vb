@@ -3,7 +3,7 @@ Option Explicit On
 Imports TelbeFen.Common.Exceptions
 Imports TelbeFen.Common.Infrastructure
 Imports office = Microsoft.Office.Core
-Imports ocpp = TelbeFen.Mediaplus.Client.Plugin.Base
+Imports PluginBase = TelbeFen.Mediaplus.Client.Plugin.Base
 Imports TelbeFen.Mediaplus.Components.Office.V2016.Access.AssignedUnits.Tools
 
 ''' <summary>
@@ -58,22 +58,22 @@ Friend Class AU1x8101
 
 #Region "***************************************          PHASES D'INITIALISATION          ***************************************"
 
-       Public Overrides Function PreInit() As ocpp.AssignedUnit.ReadyState
+       Public Overrides Function PreInit() As PluginBase.AssignedUnit.ReadyState
            TraceHelp.DebutTrace(Me.GetType.ToString, "PreInit")
 
            Try
-               Dim rs As ocpp.AssignedUnit.ReadyState
+               Dim rs As PluginBase.AssignedUnit.ReadyState
 
                'Initialisation
                rs = My.Component.PreInit.initAU(Resources)
-               If rs.ReadyState <> ocpp.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+               If rs.ReadyState <> PluginBase.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                    Return rs
                End If
 
                '5.2. l’application Microsoft Access doit être ouverte
                rs = My.Component.PreInit.IsValidApplication()
-               If rs.ReadyState <> ocpp.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+               If rs.ReadyState <> PluginBase.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                    Return rs
                End If
@@ -131,29 +131,29 @@ Friend Class AU1x8101
            Return MyBase.PreInit()
        End Function
 
-	Public Overrides Function Init() As ocpp.AssignedUnit.ReadyState
+	Public Overrides Function Init() As PluginBase.AssignedUnit.ReadyState
 		TraceHelp.DebutTrace(Me.GetType.ToString, "Init")
-           Dim fi As ocpp.Component.FileInfos
+           Dim fi As PluginBase.Component.FileInfos
 
 		Try
-			Dim rs As ocpp.AssignedUnit.ReadyState
+			Dim rs As PluginBase.AssignedUnit.ReadyState
 
 			'Initialisation
                rs = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
-			If rs.ReadyState <> ocpp.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+			If rs.ReadyState <> PluginBase.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType.ToString, "Init")
 				Return rs
 			End If
 
-               Dim fis As New ocpp.Component.FolderInfos() With _
+               Dim fis As New PluginBase.Component.FolderInfos() With _
                    {.SourceFolder = Paths.SourceFilePath, _
                     .DestinationFolder = Paths.WorkingFolder}
 
                ' The destination name is the same resource the Test phase compares against the
                ' open database's name, so both must stay in step.
-               fi = New ocpp.Component.FileInfos(My.Component.Resources.AuResources.GetStringValue("File_SourceName_1"), My.Component.Resources.AuResources.GetStringValue("File_DestinationName_1"))
+               fi = New PluginBase.Component.FileInfos(My.Component.Resources.AuResources.GetStringValue("File_SourceName_1"), My.Component.Resources.AuResources.GetStringValue("File_DestinationName_1"))
                fis.FileInfosList.Add(fi)
-               ocpp.Component.FileSystem.FileCopy(fis, False)
+               PluginBase.Component.FileSystem.FileCopy(fis, False)
                My.Component.Init.FinalTasks()
 
 		Catch exApp As WindowsApplicationException
@@ -177,19 +177,19 @@ Friend Class AU1x8101
 		Return MyBase.Init()
 	End Function
 
-	Public Overrides Function InitComplete() As ocpp.AssignedUnit.ReadyState
+	Public Overrides Function InitComplete() As PluginBase.AssignedUnit.ReadyState
            TraceHelp.DebutTrace(Me.GetType.ToString, "InitComplete")
 		Try
-			Dim rs As ocpp.AssignedUnit.ReadyState
+			Dim rs As PluginBase.AssignedUnit.ReadyState
 
                rs = My.Component.InitComplete.CommonTasks()
-			If rs.ReadyState <> ocpp.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+			If rs.ReadyState <> PluginBase.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                    Return rs
 			End If
 
                rs = My.Component.InitComplete.FinalTasks()
-               If rs.ReadyState <> ocpp.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+               If rs.ReadyState <> PluginBase.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                    Return rs
                End If
@@ -215,14 +215,14 @@ Friend Class AU1x8101
 
 #Region "***************************************                    TEST                    ***************************************"
 
-       Public Overrides Function PreTest() As ocpp.AssignedUnit.ReadyState
+       Public Overrides Function PreTest() As PluginBase.AssignedUnit.ReadyState
            TraceHelp.DebutTrace(Me.GetType.ToString, "PreTest")
 
            Try
-               Dim rs As ocpp.AssignedUnit.ReadyState
+               Dim rs As PluginBase.AssignedUnit.ReadyState
 
                rs = My.Component.PreTest.CommonTasks()
-               If rs.ReadyState <> ocpp.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+               If rs.ReadyState <> PluginBase.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                    Return rs
                End If
@@ -231,13 +231,13 @@ Friend Class AU1x8101
                My.Component.ApplicationManager.Activate()
 
                rs = My.Component.PreTest.IsInEditMode(False)
-               If rs.ReadyState <> ocpp.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+               If rs.ReadyState <> PluginBase.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                    Return rs
                End If
 
                rs = My.Component.PreTest.FinalTasks()
-               If rs.ReadyState <> ocpp.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+               If rs.ReadyState <> PluginBase.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                    Return rs
                End If
@@ -259,7 +259,7 @@ Friend Class AU1x8101
            Return MyBase.PreTest()
        End Function
 
-       Public Overrides Function Test(ByRef result As Client.Plugin.Interfaces.AssignedUnit.Result) As ocpp.AssignedUnit.ReadyState
+       Public Overrides Function Test(ByRef result As Client.Plugin.Interfaces.AssignedUnit.Result) As PluginBase.AssignedUnit.ReadyState
            ' result is assigned before the Try, so the caller's ByRef variable always holds a new
            ' Result, even when an exception is thrown.
            result = New Client.Plugin.Interfaces.AssignedUnit.Result
@@ -274,7 +274,7 @@ Friend Class AU1x8101
                    TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
                    ' A failed check still returns ReadyOK. The grading outcome is carried by
                    ' result.Score and result.Message, not by the ready state.
-                   Return New ocpp.AssignedUnit.ReadyState(ocpp.AssignedUnit.ReadyState.EnuReadyState.Ok)
+                   Return New PluginBase.AssignedUnit.ReadyState(PluginBase.AssignedUnit.ReadyState.EnuReadyState.Ok)
                End If
 
                '2) que l’apprenant a bien laissé la base de données ouverte.
@@ -282,7 +282,7 @@ Friend Class AU1x8101
                    result.Score = 0
                    result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
                    TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                   Return New ocpp.AssignedUnit.ReadyState(ocpp.AssignedUnit.ReadyState.EnuReadyState.Ok)
+                   Return New PluginBase.AssignedUnit.ReadyState(PluginBase.AssignedUnit.ReadyState.EnuReadyState.Ok)
                End If
 
                '3) Objectif a atteindre : Ajouter une table parametres à la base de données JALRALOR_Test2.accdb
@@ -290,7 +290,7 @@ Friend Class AU1x8101
                    result.Score = 0
                    result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                    TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                   Return New ocpp.AssignedUnit.ReadyState(ocpp.AssignedUnit.ReadyState.EnuReadyState.Ok)
+                   Return New PluginBase.AssignedUnit.ReadyState(PluginBase.AssignedUnit.ReadyState.EnuReadyState.Ok)
                End If
 
                ' Only a table count of exactly 16 or 17 passes. Any other count scores 0 with
@@ -300,7 +300,7 @@ Friend Class AU1x8101
                    result.Score = 0
                    result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
                    TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                   Return New ocpp.AssignedUnit.ReadyState(ocpp.AssignedUnit.ReadyState.EnuReadyState.Ok)
+                   Return New PluginBase.AssignedUnit.ReadyState(PluginBase.AssignedUnit.ReadyState.EnuReadyState.Ok)
                End If
 
                result.Score = 100
@@ -319,25 +319,25 @@ Friend Class AU1x8101
            End Try
 
            TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-           Return New ocpp.AssignedUnit.ReadyState(ocpp.AssignedUnit.ReadyState.EnuReadyState.Ok)
+           Return New PluginBase.AssignedUnit.ReadyState(PluginBase.AssignedUnit.ReadyState.EnuReadyState.Ok)
        End Function
 
-       Public Overrides Function TestComplete() As ocpp.AssignedUnit.ReadyState
+       Public Overrides Function TestComplete() As PluginBase.AssignedUnit.ReadyState
            TraceHelp.DebutTrace(Me.GetType.ToString, "TestComplete")
            Try
-               Dim rs As ocpp.AssignedUnit.ReadyState
+               Dim rs As PluginBase.AssignedUnit.ReadyState
 
                rs = My.Component.TestComplete.CommonTasks()
                ' The restore and close steps below run only when CommonTasks reports ReadyOK. On
                ' NotReadyKO, the files in the working folder are closed first. If that close
                ' fails, its state is returned in place of rs.
-               If rs.ReadyState = ocpp.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+               If rs.ReadyState = PluginBase.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                Else
-                   If rs.ReadyState = ocpp.AssignedUnit.ReadyState.EnuReadyState.None Then
+                   If rs.ReadyState = PluginBase.AssignedUnit.ReadyState.EnuReadyState.None Then
                        ' The working folder is passed so that only files opened from there are
                        ' closed before rs is returned.
-                       Dim result As ocpp.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-                       If result.ReadyState <> ocpp.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                       Dim result As PluginBase.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
+                       If result.ReadyState <> PluginBase.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                            TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                            Return result
                        End If
@@ -356,7 +356,7 @@ Friend Class AU1x8101
 
                'Fermeture de tous les classeurs en cours, sauf le classeur de contrôle
                rs = My.Component.TestComplete.CloseOtherFiles()
-               If rs.ReadyState <> ocpp.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+               If rs.ReadyState <> PluginBase.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                    Return rs
                End If
@@ -370,7 +370,7 @@ Friend Class AU1x8101
 
                'Fermeture de tous les classeurs
                rs = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-               If rs.ReadyState <> ocpp.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+               If rs.ReadyState <> PluginBase.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                    TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                    Return rs
                End If

@@ -1,6 +1,6 @@
 Imports AccessInterop = Microsoft.Office.Interop.Access
 Imports Access_dao = Microsoft.Office.Interop.Access.Dao
-Imports VBA = Microsoft.Office.Interop.Access.Dao
+Imports Dao = Microsoft.Office.Interop.Access.Dao
 Imports TelbeFen.Common.Exceptions
 Imports TelbeFen.Mediaplus.Client.Plugin.Base
 
@@ -376,8 +376,8 @@ Class AU1x8105
     ' Test 
     '------------------------------------------------------------------------------------
     Public Overrides Function Test(ByRef result As Client.Plugin.Interfaces.AssignedUnit.Result) As Client.Plugin.Base.AssignedUnit.ReadyState
-        Dim dbc As VBA.TableDef = Nothing
-        Dim rec As VBA.Recordset = Nothing
+        Dim dbc As Dao.TableDef = Nothing
+        Dim rec As Dao.Recordset = Nothing
         ' Found starts True. Any failed check clears it and none sets it back, so one mismatch is
         ' enough to fail.
         Dim Found As Boolean = True
@@ -412,7 +412,7 @@ Class AU1x8105
             '----------------------------------------------
             ' Parcours de la table
 
-            rec = My.Component.ApplicationManager.Application.CurrentDb.OpenRecordset(My.Component.Resources.AuResources.GetStringValue("Var_Table"), VBA.RecordsetTypeEnum.dbOpenTable)
+            rec = My.Component.ApplicationManager.Application.CurrentDb.OpenRecordset(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Dao.RecordsetTypeEnum.dbOpenTable)
 
             ' Seek works only on a table-type recordset (dbOpenTable above) with an index named
             ' here. The lookup therefore needs the table's primary key index to be called

@@ -87,7 +87,7 @@ Friend Class AU1x6413
     Public Overrides Function Init() As AssignedUnit.ReadyState
         TraceHelp.DebutTrace(Me.GetType.ToString, "Init")
         Dim fiCopy As Base.Component.FileInfos
-        Dim fisCopyProxy As Base.Component.FolderInfos
+        Dim fisCopy As Base.Component.FolderInfos
         Try
             Dim IsValidated As AssignedUnit.ReadyState
             IsValidated = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
@@ -99,17 +99,17 @@ Friend Class AU1x6413
             '---- Copy 01 : copie du template (base de donnée)------------------
 
             ' Get Infos of Template File    
-            fisCopyProxy = New Base.Component.FolderInfos()
-            fisCopyProxy.SourceFolder = Paths.SourceFilePath     ' à mettre dans le dossier proxy
-            fisCopyProxy.DestinationFolder = Paths.WorkingFolder ' à mettre dans le dossier de travail
+            fisCopy = New Base.Component.FolderInfos()
+            fisCopy.SourceFolder = Paths.SourceFilePath     ' à mettre dans le dossier proxy
+            fisCopy.DestinationFolder = Paths.WorkingFolder ' à mettre dans le dossier de travail
 
             ' Copies the template into the working folder under the destination name. The same key
             ' File_DestinationName_1 is used later to open, check and close the working copy.
             fiCopy = New Base.Component.FileInfos(My.Component.Resources.AuResources.GetStringValue("File_SourceName_1"), My.Component.Resources.AuResources.GetStringValue("File_DestinationName_1"))
-            fisCopyProxy.FileInfosList.Add(fiCopy)
+            fisCopy.FileInfosList.Add(fiCopy)
 
             ' Run the copy of files
-            Base.Component.FileSystem.FileCopy(fisCopyProxy, False)  ' True: overwrites existing files 
+            Base.Component.FileSystem.FileCopy(fisCopy, False)  ' True: overwrites existing files 
 
             '---------------------------------------------------------------------
             My.Component.ApplicationManager.Application.OpenCurrentDatabase(Paths("File_DestinationName_1"), False)
@@ -128,7 +128,7 @@ Friend Class AU1x6413
         Finally
 
             fiCopy = Nothing
-            fisCopyProxy = Nothing
+            fisCopy = Nothing
 
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "Init")

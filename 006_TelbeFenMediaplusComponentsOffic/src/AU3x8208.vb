@@ -72,11 +72,11 @@ Friend Class AU3x8208
             TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
             Throw
         Catch ex As System.Exception
-            Dim eex As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " + Me.GetType().ToString(), ex)
-            eex.ErrorNumber = enuExceptionNumber.AU3x8208_PreInit_Error
-            Trace.TraceError("Error : " + eex.ToString())
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " + Me.GetType().ToString(), ex)
+            wae.ErrorNumber = enuExceptionNumber.AU3x8208_PreInit_Error
+            Trace.TraceError("Error : " + wae.ToString())
             TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
-            Throw eex
+            Throw wae
         End Try
         TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
         ' The base PreInit is reached only when every step above succeeds. Each early return
@@ -110,11 +110,11 @@ Friend Class AU3x8208
             TraceHelp.FinTrace(Me.GetType().ToString, "Init")
             Throw
         Catch ex As System.Exception
-            Dim eex As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " + Me.GetType().ToString(), ex)
-            eex.ErrorNumber = enuExceptionNumber.AU3x8208_Init_Error
-            Trace.TraceError("Error : " + eex.ToString())
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " + Me.GetType().ToString(), ex)
+            wae.ErrorNumber = enuExceptionNumber.AU3x8208_Init_Error
+            Trace.TraceError("Error : " + wae.ToString())
             TraceHelp.FinTrace(Me.GetType().ToString, "Init")
-            Throw eex
+            Throw wae
         Finally
             ' Clearing the reference in Finally applies on both the success path and the error
             ' path.
@@ -174,11 +174,11 @@ Friend Class AU3x8208
             TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
             Throw
         Catch ex As System.Exception
-            Dim eex As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " + Me.GetType().ToString(), ex)
-            eex.ErrorNumber = enuExceptionNumber.AU3x8208_PreTest_Error
-            Trace.TraceError("Error : " + eex.ToString())
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " + Me.GetType().ToString(), ex)
+            wae.ErrorNumber = enuExceptionNumber.AU3x8208_PreTest_Error
+            Trace.TraceError("Error : " + wae.ToString())
             TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
-            Throw eex
+            Throw wae
         End Try
         TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
         Return MyBase.PreTest()
@@ -231,11 +231,11 @@ Friend Class AU3x8208
             TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
             Throw
         Catch ex As System.Exception
-            Dim eex As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " + Me.GetType().ToString(), ex)
-            eex.ErrorNumber = enuExceptionNumber.AU3x8208_TestComplete_Error
-            Trace.TraceError("Error : " + eex.ToString())
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " + Me.GetType().ToString(), ex)
+            wae.ErrorNumber = enuExceptionNumber.AU3x8208_TestComplete_Error
+            Trace.TraceError("Error : " + wae.ToString())
             TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
-            Throw eex
+            Throw wae
         End Try
         TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
         Return MyBase.TestComplete()

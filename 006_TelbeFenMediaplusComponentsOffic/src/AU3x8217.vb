@@ -56,11 +56,11 @@ Friend Class AU3x8217
             Throw
         Catch ex As System.Exception
             Const mcstrTraceError As String = "Une erreur est survenue durant la phase de pré - initialisation de la classe : "
-            Dim errorMessage As New Common.Exceptions.WindowsApplicationException(mcstrTraceError & MyBase.GetType().ToString, ex)
-            errorMessage.ErrorNumber = enuExceptionNumber.AU3x8217_PreInit_Error
-            System.Diagnostics.Trace.TraceError("Error : " & errorMessage.ToString)
+            Dim wae As New Common.Exceptions.WindowsApplicationException(mcstrTraceError & MyBase.GetType().ToString, ex)
+            wae.ErrorNumber = enuExceptionNumber.AU3x8217_PreInit_Error
+            System.Diagnostics.Trace.TraceError("Error : " & wae.ToString)
             Tools.TraceHelp.FinTrace(MyBase.GetType().ToString, "PreInit")
-            Throw errorMessage
+            Throw wae
         End Try
         Tools.TraceHelp.FinTrace(MyBase.GetType().ToString, "PreInit")
         ' The base result is returned only when every step above succeeded.
@@ -101,11 +101,11 @@ Friend Class AU3x8217
             Throw
         Catch ex As System.Exception
             Const mcstrTraceError As String = "Une erreur est survenue durant la phase d'initialisation de la classe : "
-            Dim errorMessage As New Common.Exceptions.WindowsApplicationException(mcstrTraceError & MyBase.GetType().ToString, ex)
-            errorMessage.ErrorNumber = enuExceptionNumber.AU3x8217_Init_Error
-            System.Diagnostics.Trace.TraceError("Error : " & errorMessage.ToString)
+            Dim wae As New Common.Exceptions.WindowsApplicationException(mcstrTraceError & MyBase.GetType().ToString, ex)
+            wae.ErrorNumber = enuExceptionNumber.AU3x8217_Init_Error
+            System.Diagnostics.Trace.TraceError("Error : " & wae.ToString)
             Tools.TraceHelp.FinTrace(MyBase.GetType().ToString, "Init")
-            Throw errorMessage
+            Throw wae
         Finally
             poFileInfos = Nothing
         End Try
@@ -166,11 +166,11 @@ Friend Class AU3x8217
             Throw
         Catch ex As System.Exception
             Const mcstrTraceError As String = "Une erreur est survenue durant la phase de pré-test de la classe : "
-            Dim errorMessage As New Common.Exceptions.WindowsApplicationException(mcstrTraceError & MyBase.GetType().ToString, ex)
-            errorMessage.ErrorNumber = enuExceptionNumber.AU3x8217_PreTest_Error
-            System.Diagnostics.Trace.TraceError("Error : " & errorMessage.ToString)
+            Dim wae As New Common.Exceptions.WindowsApplicationException(mcstrTraceError & MyBase.GetType().ToString, ex)
+            wae.ErrorNumber = enuExceptionNumber.AU3x8217_PreTest_Error
+            System.Diagnostics.Trace.TraceError("Error : " & wae.ToString)
             Tools.TraceHelp.FinTrace(MyBase.GetType().ToString, "PreTest")
-            Throw errorMessage
+            Throw wae
         End Try
 
         Tools.TraceHelp.FinTrace(MyBase.GetType().ToString, "PreTest")
@@ -236,11 +236,11 @@ Friend Class AU3x8217
             Throw
         Catch ex As System.Exception
             Const mcstrTraceError As String = "Une erreur est survenue durant la phase du testcomplete de la classe : "
-            Dim errorMessage As New Common.Exceptions.WindowsApplicationException(mcstrTraceError & MyBase.GetType().ToString, ex)
-            errorMessage.ErrorNumber = enuExceptionNumber.AU3x8217_TestComplete_Error
-            System.Diagnostics.Trace.TraceError("Error : " & errorMessage.ToString)
+            Dim wae As New Common.Exceptions.WindowsApplicationException(mcstrTraceError & MyBase.GetType().ToString, ex)
+            wae.ErrorNumber = enuExceptionNumber.AU3x8217_TestComplete_Error
+            System.Diagnostics.Trace.TraceError("Error : " & wae.ToString)
             Tools.TraceHelp.FinTrace(MyBase.GetType().ToString, "TestComplete")
-            Throw errorMessage
+            Throw wae
         End Try
         Tools.TraceHelp.FinTrace(MyBase.GetType().ToString, "TestComplete")
         Return MyBase.TestComplete

@@ -88,10 +88,10 @@ Friend Class AU3x8402
             TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
             Throw
         Catch ex As Exception
-            Dim mex As New WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase de pré - initialisation de la classe : ", Me.GetType.ToString()), ex)
-            mex.ErrorNumber = enuExceptionNumber.AU3x8402_PreInit_Error
+            Dim wae As New WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase de pré - initialisation de la classe : ", Me.GetType.ToString()), ex)
+            wae.ErrorNumber = enuExceptionNumber.AU3x8402_PreInit_Error
             TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
-            Throw mex
+            Throw wae
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
         ' The base result is returned only when every step above succeeded.
@@ -147,10 +147,10 @@ Friend Class AU3x8402
             TraceHelp.FinTrace(Me.GetType.ToString(), "Init")
             Throw
         Catch ex As Exception
-            Dim mex As New WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase d'initialisation de la classe : ", Me.GetType.ToString()), ex)
-            mex.ErrorNumber = enuExceptionNumber.AU3x8402_Init_Error
+            Dim wae As New WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase d'initialisation de la classe : ", Me.GetType.ToString()), ex)
+            wae.ErrorNumber = enuExceptionNumber.AU3x8402_Init_Error
             TraceHelp.FinTrace(Me.GetType.ToString(), "Init")
-            Throw mex
+            Throw wae
         Finally
             fileInfo = Nothing
         End Try
@@ -176,10 +176,10 @@ Friend Class AU3x8402
             Throw
 
         Catch ex As Exception
-            Dim mex As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString(), ex)
-            mex.ErrorNumber = enuExceptionNumber.AU3x8402_InitComplete_Error
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString(), ex)
+            wae.ErrorNumber = enuExceptionNumber.AU3x8402_InitComplete_Error
             TraceHelp.FinTrace(Me.GetType.ToString(), "InitComplete")
-            Throw mex
+            Throw wae
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString(), "InitComplete")
         Return MyBase.InitComplete()
@@ -251,10 +251,10 @@ Friend Class AU3x8402
             Throw
 
         Catch ex As Exception
-            Dim mex As New WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase de pré-test de la classe : ", Me.GetType.ToString()), ex)
-            mex.ErrorNumber = enuExceptionNumber.AU3x8402_PreTest_Error
+            Dim wae As New WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase de pré-test de la classe : ", Me.GetType.ToString()), ex)
+            wae.ErrorNumber = enuExceptionNumber.AU3x8402_PreTest_Error
             TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
-            Throw mex
+            Throw wae
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
         Return MyBase.PreTest()
@@ -297,10 +297,10 @@ Friend Class AU3x8402
             Throw
 
         Catch ex As Exception
-            Dim mex As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString(), ex)
-            mex.ErrorNumber = enuExceptionNumber.AU3x8402_Test_Error
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString(), ex)
+            wae.ErrorNumber = enuExceptionNumber.AU3x8402_Test_Error
             TraceHelp.FinTrace(Me.GetType.ToString(), "Test")
-            Throw mex
+            Throw wae
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Ok")
         Return New ReadyState(ReadyState.EnuReadyState.Ok)
@@ -373,10 +373,10 @@ Friend Class AU3x8402
             Throw
 
         Catch ex As Exception
-            Dim mex As New WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase du testcomplete de la classe : ", Me.GetType.ToString()), ex)
-            mex.ErrorNumber = enuExceptionNumber.AU3x8402_TestComplete_Error
+            Dim wae As New WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase du testcomplete de la classe : ", Me.GetType.ToString()), ex)
+            wae.ErrorNumber = enuExceptionNumber.AU3x8402_TestComplete_Error
             TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
-            Throw mex
+            Throw wae
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
         ' Reached only when every cleanup step returned Ok.

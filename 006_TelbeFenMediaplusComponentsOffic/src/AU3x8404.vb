@@ -97,11 +97,11 @@ Friend Class AU3x8404
             TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
             Throw
         Catch ex As Exception
-            Dim enuException As WindowsApplicationException
-            enuException = New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
-            enuException.ErrorNumber = enuExceptionNumber.AU3x8404_PreInit_Error
+            Dim wae As WindowsApplicationException
+            wae = New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
+            wae.ErrorNumber = enuExceptionNumber.AU3x8404_PreInit_Error
             TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
-            Throw enuException
+            Throw wae
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
         ' The base result is reached only when every preparation step ran without a not-ready
@@ -145,11 +145,11 @@ Friend Class AU3x8404
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
             Throw
         Catch ex As Exception
-            Dim enuException As WindowsApplicationException
-            enuException = New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            enuException.ErrorNumber = enuExceptionNumber.AU3x8404_Init_Error
+            Dim wae As WindowsApplicationException
+            wae = New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            wae.ErrorNumber = enuExceptionNumber.AU3x8404_Init_Error
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
-            Throw enuException
+            Throw wae
         Finally
             fileInfos = Nothing
         End Try
@@ -170,12 +170,12 @@ Friend Class AU3x8404
             TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
             Throw
         Catch ex As Exception
-            Dim enuException As WindowsApplicationException
-            enuException = New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            Dim wae As WindowsApplicationException
+            wae = New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
             ' The message text matches Init's. The error number is what identifies this phase.
-            enuException.ErrorNumber = enuExceptionNumber.AU3x8404_InitComplete_Error
+            wae.ErrorNumber = enuExceptionNumber.AU3x8404_InitComplete_Error
             TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
-            Throw enuException
+            Throw wae
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
         Return MyBase.InitComplete
@@ -243,11 +243,11 @@ Friend Class AU3x8404
             TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw
         Catch ex As Exception
-            Dim enuException As WindowsApplicationException
-            enuException = New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
-            enuException.ErrorNumber = enuExceptionNumber.AU3x8404_PreTest_Error
+            Dim wae As WindowsApplicationException
+            wae = New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
+            wae.ErrorNumber = enuExceptionNumber.AU3x8404_PreTest_Error
             TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
-            Throw enuException
+            Throw wae
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return MyBase.PreTest
@@ -321,11 +321,11 @@ Friend Class AU3x8404
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw
         Catch ex As Exception
-            Dim enuException As WindowsApplicationException
-            enuException = New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
-            enuException.ErrorNumber = enuExceptionNumber.AU3x8404_TestComplete_Error
+            Dim wae As WindowsApplicationException
+            wae = New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
+            wae.ErrorNumber = enuExceptionNumber.AU3x8404_TestComplete_Error
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-            Throw enuException
+            Throw wae
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

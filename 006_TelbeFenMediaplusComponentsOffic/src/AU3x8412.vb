@@ -72,11 +72,11 @@ Friend Class AU3x8412
             Throw
 
         Catch e As Exception
-            Dim NE As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType().ToString, e)
-            NE.ErrorNumber = CInt(enuExceptionNumber.AU3x8412_PreInit_Error)
-            Trace.TraceError("Error : " & NE.ToString)
+            Dim wae As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType().ToString, e)
+            wae.ErrorNumber = CInt(enuExceptionNumber.AU3x8412_PreInit_Error)
+            Trace.TraceError("Error : " & wae.ToString)
             Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
-            Throw NE
+            Throw wae
         End Try
         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
         ' The base PreInit runs only on the success path. An early not-ready return skips it.
@@ -159,11 +159,11 @@ Friend Class AU3x8412
             Throw
 
         Catch e As Exception
-            Dim NE As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString, e)
-            NE.ErrorNumber = CInt(enuExceptionNumber.AU3x8412_Init_Error)
-            Trace.TraceError("Error : " & NE.ToString)
+            Dim wae As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString, e)
+            wae.ErrorNumber = CInt(enuExceptionNumber.AU3x8412_Init_Error)
+            Trace.TraceError("Error : " & wae.ToString)
             Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
-            Throw NE
+            Throw wae
 
         Finally
             ' Only the local references are cleared. An exception from the Try still propagates.
@@ -231,11 +231,11 @@ Friend Class AU3x8412
             Throw
 
         Catch e As Exception
-            Dim NE As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType().ToString, e)
-            NE.ErrorNumber = CInt(enuExceptionNumber.AU3x8412_PreTest_Error)
-            Trace.TraceError("Error : " & NE.ToString)
+            Dim wae As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType().ToString, e)
+            wae.ErrorNumber = CInt(enuExceptionNumber.AU3x8412_PreTest_Error)
+            Trace.TraceError("Error : " & wae.ToString)
             Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
-            Throw NE
+            Throw wae
 
         End Try
 
@@ -307,11 +307,11 @@ Friend Class AU3x8412
             Throw
 
         Catch e As Exception
-            Dim NE As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType().ToString, e)
-            NE.ErrorNumber = CInt(enuExceptionNumber.AU3x8412_TestComplete_Error)
-            Trace.TraceError("Error : " & NE.ToString)
+            Dim wae As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType().ToString, e)
+            wae.ErrorNumber = CInt(enuExceptionNumber.AU3x8412_TestComplete_Error)
+            Trace.TraceError("Error : " & wae.ToString)
             Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
-            Throw NE
+            Throw wae
         End Try
         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
         Return MyBase.TestComplete()

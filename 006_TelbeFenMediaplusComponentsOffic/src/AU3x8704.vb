@@ -106,12 +106,12 @@ Friend Class AU3x8704
         Catch innerEx As Exception
             ' Any other exception is wrapped with this phase's error number and logged before
             ' it is thrown.
-            Dim obj As New WindowsApplicationException(("Une erreur est survenue durant la phase de pré - initialisation de la classe : " + Me.GetType.ToString), innerEx)
-            obj.ErrorNumber = CInt(enuExceptionNumber.AU3x8704_PreInit_Error)
-            Trace.TraceError("Error : " + obj.ToString)
+            Dim wae As New WindowsApplicationException(("Une erreur est survenue durant la phase de pré - initialisation de la classe : " + Me.GetType.ToString), innerEx)
+            wae.ErrorNumber = CInt(enuExceptionNumber.AU3x8704_PreInit_Error)
+            Trace.TraceError("Error : " + wae.ToString)
             'if debug mode.
             TraceHelp.FinTrace(Me.GetType.ToString, strMethodName)
-            Throw obj
+            Throw wae
         End Try
         'if debug mode.
         TraceHelp.FinTrace(Me.GetType.ToString, strMethodName)
@@ -163,12 +163,12 @@ Friend Class AU3x8704
             TraceHelp.FinTrace(Me.GetType.ToString, strMethodName)
             Throw
         Catch innerEx As Exception
-            Dim obj As New WindowsApplicationException(("Une erreur est survenue durant la phase d'initialisation de la classe : " + Me.GetType.ToString), innerEx)
-            obj.ErrorNumber = CInt(enuExceptionNumber.AU3x8704_Init_Error)
-            Trace.TraceError("Error : " + obj.ToString)
+            Dim wae As New WindowsApplicationException(("Une erreur est survenue durant la phase d'initialisation de la classe : " + Me.GetType.ToString), innerEx)
+            wae.ErrorNumber = CInt(enuExceptionNumber.AU3x8704_Init_Error)
+            Trace.TraceError("Error : " + wae.ToString)
             'if debug mode.
             TraceHelp.FinTrace(Me.GetType.ToString, strMethodName)
-            Throw obj
+            Throw wae
         Finally
             file = Nothing
         End Try
@@ -196,12 +196,12 @@ Friend Class AU3x8704
             TraceHelp.FinTrace(Me.GetType.ToString, strMethodName)
             Throw
         Catch innerEx As Exception
-            Dim obj As New WindowsApplicationException(("Une erreur est survenue durant la phase d'initialisation de la classe : " + Me.GetType.ToString), innerEx)
-            obj.ErrorNumber = CInt(enuExceptionNumber.AU3x8704_InitComplete_Error)
-            Trace.TraceError("Error : " + obj.ToString)
+            Dim wae As New WindowsApplicationException(("Une erreur est survenue durant la phase d'initialisation de la classe : " + Me.GetType.ToString), innerEx)
+            wae.ErrorNumber = CInt(enuExceptionNumber.AU3x8704_InitComplete_Error)
+            Trace.TraceError("Error : " + wae.ToString)
             'if debug mode.
             TraceHelp.FinTrace(Me.GetType.ToString, strMethodName)
-            Throw obj
+            Throw wae
         End Try
         'if debug mode.
         TraceHelp.FinTrace(Me.GetType.ToString, strMethodName)
@@ -274,13 +274,13 @@ Friend Class AU3x8704
             TraceHelp.FinTrace(Me.GetType.ToString, strMethodName)
             Throw
         Catch innerEx As Exception
-            Dim obj As New WindowsApplicationException(("Une erreur est survenue durant la phase de pré-test de la classe : " + Me.GetType.ToString), innerEx)
-            obj.ErrorNumber = CInt(enuExceptionNumber.AU3x8704_PreTest_Error)
-            Trace.TraceError("Error : " + obj.ToString)
+            Dim wae As New WindowsApplicationException(("Une erreur est survenue durant la phase de pré-test de la classe : " + Me.GetType.ToString), innerEx)
+            wae.ErrorNumber = CInt(enuExceptionNumber.AU3x8704_PreTest_Error)
+            Trace.TraceError("Error : " + wae.ToString)
 
             'if debug mode.
             TraceHelp.FinTrace(Me.GetType.ToString, strMethodName)
-            Throw obj
+            Throw wae
 
         End Try
         'if debug mode.
@@ -357,13 +357,13 @@ Friend Class AU3x8704
             TraceHelp.FinTrace(Me.GetType.ToString, strMethodName)
             Throw
         Catch innerEx As Exception
-            Dim obj As New WindowsApplicationException(("Une erreur est survenue durant la phase du testcomplete de la classe : " + Me.GetType.ToString), innerEx)
-            obj.ErrorNumber = CInt(enuExceptionNumber.AU3x8704_TestComplete_Error)
-            Trace.TraceError("Error : " + obj.ToString)
+            Dim wae As New WindowsApplicationException(("Une erreur est survenue durant la phase du testcomplete de la classe : " + Me.GetType.ToString), innerEx)
+            wae.ErrorNumber = CInt(enuExceptionNumber.AU3x8704_TestComplete_Error)
+            Trace.TraceError("Error : " + wae.ToString)
 
             'if debug mode.
             TraceHelp.FinTrace(Me.GetType.ToString, strMethodName)
-            Throw obj
+            Throw wae
         End Try
         'if debug mode.
         TraceHelp.FinTrace(Me.GetType.ToString, strMethodName)

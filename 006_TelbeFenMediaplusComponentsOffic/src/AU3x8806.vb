@@ -102,7 +102,7 @@ Friend Class AU3x8806
             ' Sauvegarder les paramètres lies à Word
             userParameters = MM.PreInit.SaveUserParameters(Resources)
 
-        Catch eebEx As EEB.WindowsApplicationException
+        Catch wae As EEB.WindowsApplicationException
             'Trace de fin
             EEMCOAT.TraceHelp.FinTrace(Me.GetType().ToString(), NameOf(PreInit))
             'Relance de l'erreur

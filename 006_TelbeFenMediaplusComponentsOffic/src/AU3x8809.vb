@@ -91,11 +91,11 @@ Friend Class AU3x8809
             TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
             Throw
         Catch ex As Exception
-            Dim result As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString(), ex)
-            result.ErrorNumber = enuExceptionNumber.AU3x8809_PreInit_Error
-            Trace.TraceError("Error : " & result.ToString())
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString(), ex)
+            wae.ErrorNumber = enuExceptionNumber.AU3x8809_PreInit_Error
+            Trace.TraceError("Error : " & wae.ToString())
             TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
-            Throw result
+            Throw wae
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
@@ -138,11 +138,11 @@ Friend Class AU3x8809
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
             Throw
         Catch ex As Exception
-            Dim result As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString(), ex)
-            result.ErrorNumber = enuExceptionNumber.AU3x8809_Init_Error
-            Trace.TraceError("Error : " & result.ToString())
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString(), ex)
+            wae.ErrorNumber = enuExceptionNumber.AU3x8809_Init_Error
+            Trace.TraceError("Error : " & wae.ToString())
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
-            Throw result
+            Throw wae
         Finally
             fileInfos = Nothing
         End Try
@@ -178,11 +178,11 @@ Friend Class AU3x8809
             TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
             Throw
         Catch ex As Exception
-            Dim result As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString(), ex)
-            result.ErrorNumber = enuExceptionNumber.AU3x8809_InitComplete_Error
-            Trace.TraceError("Error : " & result.ToString())
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString(), ex)
+            wae.ErrorNumber = enuExceptionNumber.AU3x8809_InitComplete_Error
+            Trace.TraceError("Error : " & wae.ToString())
             TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
-            Throw result
+            Throw wae
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
@@ -242,11 +242,11 @@ Friend Class AU3x8809
             TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw
         Catch ex As Exception
-            Dim result As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString(), ex)
-            result.ErrorNumber = enuExceptionNumber.AU3x8809_PreTest_Error
-            Trace.TraceError("Error : " & result.ToString())
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString(), ex)
+            wae.ErrorNumber = enuExceptionNumber.AU3x8809_PreTest_Error
+            Trace.TraceError("Error : " & wae.ToString())
             TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
-            Throw result
+            Throw wae
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
@@ -405,11 +405,11 @@ Friend Class AU3x8809
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw
         Catch ex As Exception
-            Dim result As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString(), ex)
-            result.ErrorNumber = enuExceptionNumber.AU3x8809_TestComplete_Error
-            Trace.TraceError("Error : " & result.ToString())
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString(), ex)
+            wae.ErrorNumber = enuExceptionNumber.AU3x8809_TestComplete_Error
+            Trace.TraceError("Error : " & wae.ToString())
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-            Throw result
+            Throw wae
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
@@ -451,11 +451,11 @@ Friend Class AU3x8809
             TraceHelp.FinTrace(Me.GetType.ToString, "PlaceOk")
             Throw
         Catch ex As Exception
-            Dim result As New WindowsApplicationException("Une erreur est survenue durant la vérification de la fonction PlaceOk du point : " & Me.GetType.ToString(), ex)
-            result.ErrorNumber = enuExceptionNumber.AU3x8809_PlaceOk_Error
-            Trace.TraceError("Error : " & result.ToString())
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la vérification de la fonction PlaceOk du point : " & Me.GetType.ToString(), ex)
+            wae.ErrorNumber = enuExceptionNumber.AU3x8809_PlaceOk_Error
+            Trace.TraceError("Error : " & wae.ToString())
             TraceHelp.FinTrace(Me.GetType.ToString, "PlaceOk")
-            Throw result
+            Throw wae
         End Try
 
     End Function

@@ -77,7 +77,7 @@ Friend Class AU3x8904
             'Sauvegarde user param avant Init
             userParameters = pTools.SaveUserParameters(MyBase.Resources)
 
-        Catch eniex As core.WindowsApplicationException
+        Catch wae As core.WindowsApplicationException
             auTools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
             Throw
 
@@ -124,7 +124,7 @@ Friend Class AU3x8904
             'Toujours placer cet appel à la fin
             iTools.FinalTasks(MyBase.Resources, Paths)
 
-        Catch eniex As core.WindowsApplicationException
+        Catch wae As core.WindowsApplicationException
             auTools.TraceHelp.FinTrace(Me.GetType.ToString, "Init")
             Throw
 
@@ -153,7 +153,7 @@ Friend Class AU3x8904
         Try
 
 
-        Catch eniex As core.WindowsApplicationException
+        Catch wae As core.WindowsApplicationException
             auTools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
             Throw
 
@@ -217,7 +217,7 @@ Friend Class AU3x8904
                 Return lclsReadyState
             End If
 
-        Catch eniex As core.WindowsApplicationException
+        Catch wae As core.WindowsApplicationException
             auTools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw
 
@@ -255,7 +255,7 @@ Friend Class AU3x8904
                 result.Message = MyBase.Resources.HtmlWellDone
             End If
 
-        Catch eniex As core.WindowsApplicationException
+        Catch wae As core.WindowsApplicationException
             auTools.TraceHelp.FinTrace(Me.GetType.ToString, "Test")
             Throw
 
@@ -328,7 +328,7 @@ Friend Class AU3x8904
                 Return lclsReadyState
             End If
 
-        Catch eniex As core.WindowsApplicationException
+        Catch wae As core.WindowsApplicationException
             auTools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw
 

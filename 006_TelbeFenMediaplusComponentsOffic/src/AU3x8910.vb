@@ -78,11 +78,11 @@ Friend Class AU3x8910
             ' deeper down. Only other exceptions are wrapped with this class's number.
             Throw
         Catch ex As Exception
-            Dim SubOSException As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " + MyBase.GetType.ToString, ex)
-            SubOSException.ErrorNumber = enuExceptionNumber.AU3x8910_PreInit_Error
-            Trace.TraceError("Error : " & SubOSException.ToString)
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " + MyBase.GetType.ToString, ex)
+            wae.ErrorNumber = enuExceptionNumber.AU3x8910_PreInit_Error
+            Trace.TraceError("Error : " & wae.ToString)
             TraceHelp.FinTrace(MyBase.GetType.ToString, "PreInit")
-            Throw SubOSException
+            Throw wae
         End Try
 
         TraceHelp.FinTrace(MyBase.GetType.ToString, "PreInit")
@@ -127,11 +127,11 @@ Friend Class AU3x8910
             TraceHelp.FinTrace(MyBase.GetType.ToString, "Init")
             Throw
         Catch ex As Exception
-            Dim SubOSException As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " + MyBase.GetType.ToString, ex)
-            SubOSException.ErrorNumber = enuExceptionNumber.AU3x8910_Init_Error
-            Trace.TraceError("Error : " & SubOSException.ToString)
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " + MyBase.GetType.ToString, ex)
+            wae.ErrorNumber = enuExceptionNumber.AU3x8910_Init_Error
+            Trace.TraceError("Error : " & wae.ToString)
             TraceHelp.FinTrace(MyBase.GetType.ToString, "Init")
-            Throw SubOSException
+            Throw wae
         Finally
             srceAndDestInfos = Nothing
         End Try
@@ -167,11 +167,11 @@ Friend Class AU3x8910
             TraceHelp.FinTrace(MyBase.GetType.ToString, "InitComplete")
             Throw
         Catch ex As Exception
-            Dim SubOSException As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " + MyBase.GetType.ToString, ex)
-            SubOSException.ErrorNumber = enuExceptionNumber.AU3x8910_InitComplete_Error
-            Trace.TraceError("Error : " & SubOSException.ToString)
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " + MyBase.GetType.ToString, ex)
+            wae.ErrorNumber = enuExceptionNumber.AU3x8910_InitComplete_Error
+            Trace.TraceError("Error : " & wae.ToString)
             TraceHelp.FinTrace(MyBase.GetType.ToString, "InitComplete")
-            Throw SubOSException
+            Throw wae
         End Try
 
         TraceHelp.FinTrace(MyBase.GetType.ToString, "InitComplete")
@@ -236,11 +236,11 @@ Friend Class AU3x8910
             TraceHelp.FinTrace(MyBase.GetType.ToString, "PreTest")
             Throw
         Catch ex As Exception
-            Dim SubOSException As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " + MyBase.GetType.ToString, ex)
-            SubOSException.ErrorNumber = enuExceptionNumber.AU3x8910_PreTest_Error
-            Trace.TraceError("Error : " & SubOSException.ToString)
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " + MyBase.GetType.ToString, ex)
+            wae.ErrorNumber = enuExceptionNumber.AU3x8910_PreTest_Error
+            Trace.TraceError("Error : " & wae.ToString)
             TraceHelp.FinTrace(MyBase.GetType.ToString, "PreTest")
-            Throw SubOSException
+            Throw wae
         End Try
 
 
@@ -287,11 +287,11 @@ Friend Class AU3x8910
             TraceHelp.FinTrace(MyBase.GetType.ToString, "Test")
             Throw
         Catch ex As Exception
-            Dim SubOSException As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " + MyBase.GetType.ToString, ex)
-            SubOSException.ErrorNumber = enuExceptionNumber.AU3x8910_Test_Error
-            Trace.TraceError("Error : " & SubOSException.ToString)
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " + MyBase.GetType.ToString, ex)
+            wae.ErrorNumber = enuExceptionNumber.AU3x8910_Test_Error
+            Trace.TraceError("Error : " & wae.ToString)
             TraceHelp.FinTrace(MyBase.GetType.ToString, "Test")
-            Throw SubOSException
+            Throw wae
         Finally
             ' Runs on every exit, early returns included. After Test the document field is
             ' Nothing, and TestComplete does not use it.
@@ -369,11 +369,11 @@ Friend Class AU3x8910
             TraceHelp.FinTrace(MyBase.GetType.ToString, "TestComplete")
             Throw
         Catch ex As Exception
-            Dim SubOSException As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " + MyBase.GetType.ToString, ex)
-            SubOSException.ErrorNumber = enuExceptionNumber.AU3x8910_TestComplete_Error
-            Trace.TraceError("Error : " & SubOSException.ToString)
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " + MyBase.GetType.ToString, ex)
+            wae.ErrorNumber = enuExceptionNumber.AU3x8910_TestComplete_Error
+            Trace.TraceError("Error : " & wae.ToString)
             TraceHelp.FinTrace(MyBase.GetType.ToString, "TestComplete")
-            Throw SubOSException
+            Throw wae
         End Try
 
         TraceHelp.FinTrace(MyBase.GetType.ToString, "TestComplete")

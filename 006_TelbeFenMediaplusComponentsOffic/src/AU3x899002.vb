@@ -120,13 +120,13 @@ Friend Class AU3x899002
             Throw
 
         Catch ex As Exception
-            Dim npEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - " & _
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - " & _
                                                         "initialisation de la classe : " & MyBase.GetType().ToString, ex)
-            npEx.ErrorNumber = enuExceptionNumber.AU3x899002_PreInit_Error
-            Trace.TraceError("Error : " & npEx.ToString)
+            wae.ErrorNumber = enuExceptionNumber.AU3x899002_PreInit_Error
+            Trace.TraceError("Error : " & wae.ToString)
 
             TraceHelp.FinTrace(MyBase.GetType().ToString, "PreInit")
-            Throw npEx
+            Throw wae
 
         End Try
 
@@ -184,13 +184,13 @@ Friend Class AU3x899002
             Throw
 
         Catch ex As Exception
-            Dim npEx As New WindowsApplicationException("Une erreur est survenue durant la phase " & _
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase " & _
                                                         "d'initialisation de la classe : " & MyBase.GetType().ToString, ex)
-            npEx.ErrorNumber = enuExceptionNumber.AU3x899002_Init_Error
-            Trace.TraceError("Error : " & npEx.ToString)
+            wae.ErrorNumber = enuExceptionNumber.AU3x899002_Init_Error
+            Trace.TraceError("Error : " & wae.ToString)
 
             TraceHelp.FinTrace(MyBase.GetType().ToString, "Init")
-            Throw npEx
+            Throw wae
 
         Finally
             ' Runs on success and on failure, so the locals are cleared whether the copy
@@ -225,13 +225,13 @@ Friend Class AU3x899002
             Throw
 
         Catch ex As Exception
-            Dim npEx As New WindowsApplicationException("Une erreur est survenue durant la phase " & _
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase " & _
                                                         "d'initialisation de la classe : " & MyBase.GetType().ToString, ex)
-            npEx.ErrorNumber = enuExceptionNumber.AU3x899002_InitComplete_Error
-            Trace.TraceError("Error : " & npEx.ToString)
+            wae.ErrorNumber = enuExceptionNumber.AU3x899002_InitComplete_Error
+            Trace.TraceError("Error : " & wae.ToString)
 
             TraceHelp.FinTrace(MyBase.GetType().ToString, "InitComplete")
-            Throw npEx
+            Throw wae
 
         End Try
 
@@ -259,13 +259,13 @@ Friend Class AU3x899002
             Throw
 
         Catch ex As Exception
-            Dim npEx As New WindowsApplicationException("Une erreur est survenue durant la " & _
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la " & _
                                                         "phase de pré-test de la classe : " & MyBase.GetType().ToString, ex)
-            npEx.ErrorNumber = enuExceptionNumber.AU3x899002_PreTest_Error
-            Trace.TraceError("Error : " & npEx.ToString)
+            wae.ErrorNumber = enuExceptionNumber.AU3x899002_PreTest_Error
+            Trace.TraceError("Error : " & wae.ToString)
 
             TraceHelp.FinTrace(MyBase.GetType().ToString, "PreTest")
-            Throw npEx
+            Throw wae
 
         End Try
 
@@ -325,13 +325,13 @@ Friend Class AU3x899002
             Throw
 
         Catch ex As Exception
-            Dim npEx As New WindowsApplicationException("Une erreur est survenue durant la " & _
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la " & _
                                                         "phase du test de la classe : " & MyBase.GetType().ToString, ex)
-            npEx.ErrorNumber = enuExceptionNumber.AU3x899002_Test_Error
-            Trace.TraceError("Error : " & npEx.ToString)
+            wae.ErrorNumber = enuExceptionNumber.AU3x899002_Test_Error
+            Trace.TraceError("Error : " & wae.ToString)
 
             TraceHelp.FinTrace(MyBase.GetType().ToString, "Test")
-            Throw npEx
+            Throw wae
 
         End Try
 
@@ -383,13 +383,13 @@ Friend Class AU3x899002
             Throw
 
         Catch ex As Exception
-            Dim npEx As New WindowsApplicationException("Une erreur est survenue durant la " & _
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la " & _
                                                         "phase du testcomplete de la classe : " & MyBase.GetType().ToString, ex)
-            npEx.ErrorNumber = enuExceptionNumber.AU3x899002_TestComplete_Error
-            Trace.TraceError("Error : " & npEx.ToString)
+            wae.ErrorNumber = enuExceptionNumber.AU3x899002_TestComplete_Error
+            Trace.TraceError("Error : " & wae.ToString)
 
             TraceHelp.FinTrace(MyBase.GetType().ToString, "TestComplete")
-            Throw npEx
+            Throw wae
 
         End Try
 

@@ -134,15 +134,15 @@ Class AU3x6408
         System.IO.File.SetAttributes(sFullThemePath, System.IO.FileAttributes.Normal)
         System.IO.File.Delete(sFullThemePath)
       End If
-    Catch afex As TelbeFen.Common.Exceptions.WindowsApplicationException
+    Catch wae As TelbeFen.Common.Exceptions.WindowsApplicationException
       TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
       Throw
     Catch ex As Exception
-      Dim afex As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " + Me.GetType.ToString, ex)
-      afex.ErrorNumber = enuExceptionNumber.AU3x6408_InitComplete_Error
-      Trace.TraceError("Error : " + afex.ToString)
+      Dim wae As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " + Me.GetType.ToString, ex)
+      wae.ErrorNumber = enuExceptionNumber.AU3x6408_InitComplete_Error
+      Trace.TraceError("Error : " + wae.ToString)
       TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
-      Throw afex
+      Throw wae
     End Try
     TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
     Return MyBase.InitComplete
@@ -321,11 +321,11 @@ Class AU3x6408
       TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
       Throw
     Catch ex As Exception
-      Dim afex As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " + Me.GetType.ToString, ex)
-      afex.ErrorNumber = enuExceptionNumber.AU3x6408_TestComplete_Error
-      Trace.TraceError("Error : " + afex.ToString)
+      Dim wae As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " + Me.GetType.ToString, ex)
+      wae.ErrorNumber = enuExceptionNumber.AU3x6408_TestComplete_Error
+      Trace.TraceError("Error : " + wae.ToString)
       TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-      Throw afex
+      Throw wae
     End Try
     TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
     Return MyBase.TestComplete
@@ -386,7 +386,7 @@ Class AU3x6408
         End If
       Next
       TraceHelp.FinTrace(Me.GetType.ToString, "IsThemeCorrectlyModified", "vTabReturn")
-    Catch afex As WindowsApplicationException
+    Catch wae As WindowsApplicationException
       TraceHelp.FinTrace(Me.GetType.ToString, "IsThemeCorrectlyModified")
       Throw
     Catch ex As Exception

@@ -57,11 +57,11 @@ Friend NotInheritable Class PreInit
             FinTrace("PreInit", System.Reflection.MethodInfo.GetCurrentMethod.Name)
             Throw
         Catch ex As Exception
-            Dim w1 As WindowsApplicationException = New WindowsApplicationException("Une erreur est survenue dans la fonction IsApplicationStarted du PreInit", ex)
-            w1.ErrorNumber = enuExceptionNumber.PreInit_IsApplicationStarted_Error
-            Trace.TraceError("Error : " & w1.ToString)
+            Dim ewa As WindowsApplicationException = New WindowsApplicationException("Une erreur est survenue dans la fonction IsApplicationStarted du PreInit", ex)
+            ewa.ErrorNumber = enuExceptionNumber.PreInit_IsApplicationStarted_Error
+            Trace.TraceError("Error : " & ewa.ToString)
             FinTrace("PreInit", System.Reflection.MethodInfo.GetCurrentMethod.Name)
-            Throw w1
+            Throw ewa
         End Try
     End Function
 
@@ -116,11 +116,11 @@ Friend NotInheritable Class PreInit
             FinTrace("PreInit", System.Reflection.MethodInfo.GetCurrentMethod.Name)
             Throw
         Catch ex As Exception
-            Dim w As WindowsApplicationException = New WindowsApplicationException("Une erreur est survenue durant l'appel de la méthode commune de préinitialisation d'une AU", ex)
-            Trace.TraceError("Error : " & w.ToString)
-            w.ErrorNumber = enuExceptionNumber.PreInit_CommonTasks_Error
+            Dim ewa As WindowsApplicationException = New WindowsApplicationException("Une erreur est survenue durant l'appel de la méthode commune de préinitialisation d'une AU", ex)
+            Trace.TraceError("Error : " & ewa.ToString)
+            ewa.ErrorNumber = enuExceptionNumber.PreInit_CommonTasks_Error
             FinTrace("PreInit", System.Reflection.MethodInfo.GetCurrentMethod.Name)
-            Throw w
+            Throw ewa
         End Try
         FinTrace("PreInit", System.Reflection.MethodInfo.GetCurrentMethod.Name)
         Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
@@ -165,11 +165,11 @@ Friend NotInheritable Class PreInit
             FinTrace("PreInit", System.Reflection.MethodInfo.GetCurrentMethod.Name)
             Throw
         Catch ex As Exception
-            Dim w As WindowsApplicationException = New WindowsApplicationException("Une erreur est survenue durant l'appel de la sauvegarde des paramètres utilisateur liés à l'application", ex)
-            Trace.TraceError("Error : " & w.ToString)
-            w.ErrorNumber = enuExceptionNumber.PreInit_SaveUserParameters_Error
+            Dim ewa As WindowsApplicationException = New WindowsApplicationException("Une erreur est survenue durant l'appel de la sauvegarde des paramètres utilisateur liés à l'application", ex)
+            Trace.TraceError("Error : " & ewa.ToString)
+            ewa.ErrorNumber = enuExceptionNumber.PreInit_SaveUserParameters_Error
             FinTrace("PreInit", System.Reflection.MethodInfo.GetCurrentMethod.Name)
-            Throw w
+            Throw ewa
         End Try
     End Function
 
@@ -195,12 +195,12 @@ Friend NotInheritable Class PreInit
             FinTrace("PreInit", System.Reflection.MethodInfo.GetCurrentMethod.Name)
             Throw
         Catch ex As Exception
-            Dim w As WindowsApplicationException = New WindowsApplicationException("Une erreur est survenue durant la réduction puis agrandissement de l'application", ex)
-            w.ErrorNumber = enuExceptionNumber.PreInit_ReduceAndMaximize_Error
+            Dim ewa As WindowsApplicationException = New WindowsApplicationException("Une erreur est survenue durant la réduction puis agrandissement de l'application", ex)
+            ewa.ErrorNumber = enuExceptionNumber.PreInit_ReduceAndMaximize_Error
             ' trace
-            Trace.TraceError("Error : " & w.ToString)
+            Trace.TraceError("Error : " & ewa.ToString)
             FinTrace("PreInit", System.Reflection.MethodInfo.GetCurrentMethod.Name)
-            Throw w
+            Throw ewa
         End Try
         FinTrace("PreInit", System.Reflection.MethodInfo.GetCurrentMethod.Name)
     End Sub
@@ -263,11 +263,11 @@ Friend NotInheritable Class PreInit
             FinTrace("PreInit", System.Reflection.MethodInfo.GetCurrentMethod.Name)
             Throw
         Catch ex As Exception
-            Dim w1 As WindowsApplicationException = New WindowsApplicationException("Une erreur est survenue durant l'appel de la méthode IsValidApplication de préinitialisation d'une AU", ex)
-            Trace.TraceError("Error : " & w1.ToString)
-            w1.ErrorNumber = enuExceptionNumber.PreInit_IsValidApplication_Error
+            Dim ewa As WindowsApplicationException = New WindowsApplicationException("Une erreur est survenue durant l'appel de la méthode IsValidApplication de préinitialisation d'une AU", ex)
+            Trace.TraceError("Error : " & ewa.ToString)
+            ewa.ErrorNumber = enuExceptionNumber.PreInit_IsValidApplication_Error
             FinTrace("PreInit", System.Reflection.MethodInfo.GetCurrentMethod.Name)
-            Throw w1
+            Throw ewa
         End Try
     End Function
 
@@ -336,11 +336,11 @@ Friend NotInheritable Class PreInit
             FinTrace("PreInit", System.Reflection.MethodInfo.GetCurrentMethod.Name)
             Throw
         Catch ex As Exception
-            Dim w1 As WindowsApplicationException = New WindowsApplicationException("Une erreur est survenue durant la vérification de l'existence de l'application sur le poste", ex)
-            w1.ErrorNumber = enuExceptionNumber.PreInit_IsHtmlFileExist_Error
+            Dim ewa As WindowsApplicationException = New WindowsApplicationException("Une erreur est survenue durant la vérification de l'existence de l'application sur le poste", ex)
+            ewa.ErrorNumber = enuExceptionNumber.PreInit_IsHtmlFileExist_Error
             ' In this method the error text goes through FinTrace rather than Trace.TraceError.
-            FinTrace("PreInit", System.Reflection.MethodInfo.GetCurrentMethod.Name, "Error : " & w1.ToString)
-            Throw w1
+            FinTrace("PreInit", System.Reflection.MethodInfo.GetCurrentMethod.Name, "Error : " & ewa.ToString)
+            Throw ewa
         End Try
     End Function
 

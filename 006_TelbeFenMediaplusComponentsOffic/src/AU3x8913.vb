@@ -313,9 +313,8 @@ Partial Friend Class AU3x8913
 
         Try
 
-            ' -1 is WdProtectionType.wdNoProtection, so Unprotect is called only on a
-            ' protected document.
-            If document.ProtectionType <> -1 Then
+            ' Unprotect is called only on a protected document.
+            If document.ProtectionType <> Microsoft.Office.Interop.Word.WdProtectionType.wdNoProtection Then
                 document.Unprotect()
             End If
 

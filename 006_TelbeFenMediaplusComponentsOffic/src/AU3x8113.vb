@@ -1,8 +1,6 @@
-Imports EB = TelbeFen.Common.Exceptions
-Imports EF = TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileSystem
-Imports EC = TelbeFen.Mediaplus.Client.Plugin.Base.Component
-Imports CPW = TelbeFen.Mediaplus.Components.Office.V2016.Word
-Imports CPWT = TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.Tools
+Imports Exceptions = TelbeFen.Common.Exceptions
+Imports PluginComponent = TelbeFen.Mediaplus.Client.Plugin.Base.Component
+Imports AUWord = TelbeFen.Mediaplus.Components.Office.V2016.Word
 Imports Tools = TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.Tools
 Imports Microsoft.Office.Interop
 Imports TelbeFen.Common.Exceptions
@@ -59,11 +57,11 @@ Friend Class AU3x8113
     ''' <summary>
     ''' Shadows the base Paths with the Word-specific type, stored in pioPaths.
     ''' </summary>
-    Protected Shadows Property Paths() As CPW.Component.Paths
+    Protected Shadows Property Paths() As AUWord.Component.Paths
         Get
             Return pioPaths
         End Get
-        Set(ByVal value As CPW.Component.Paths)
+        Set(ByVal value As AUWord.Component.Paths)
             pioPaths = value
         End Set
     End Property
@@ -74,43 +72,43 @@ Friend Class AU3x8113
     ''' paired with a closing trace entry.
     ''' </summary>
     Public Overrides Function PreInit() As AssignedUnit.ReadyState
-        CPWT.TraceHelp.DebutTrace(Me.GetType.ToString(), "PreInit")
+        Tools.TraceHelp.DebutTrace(Me.GetType.ToString(), "PreInit")
 
         Try
-            Dim ir = CPW.AssignedUnits.My.Component.PreInit.IsValidApplication(Me.Resources)
+            Dim ir = AUWord.AssignedUnits.My.Component.PreInit.IsValidApplication(Me.Resources)
 
             ' An invalid application returns here before the folder is emptied. Nothing on
             ' disk changes in that case.
             If ir.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
-                CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
+                Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return ir
             End If
 
             ' Clears the folder before Init copies into it, so files left by an earlier run
             ' are not reopened.
-            EF.EmptyTheFolder(Me.Paths(Me.Resources, False))
+            PluginComponent.FileSystem.EmptyTheFolder(Me.Paths(Me.Resources, False))
 
-            CPW.AssignedUnits.My.Component.PreInit.CommonTasks(Me.Resources.ApplicationProcessName, Me.Resources, Nothing)
+            AUWord.AssignedUnits.My.Component.PreInit.CommonTasks(Me.Resources.ApplicationProcessName, Me.Resources, Nothing)
 
             ' Must run after CommonTasks and before Init changes any Word settings. Otherwise
             ' the values saved here would not be the learner's own.
-            Me.userParameters = CPW.AssignedUnits.My.Component.PreInit.SaveUserParameters(Me.Resources)
+            Me.userParameters = AUWord.AssignedUnits.My.Component.PreInit.SaveUserParameters(Me.Resources)
 
-        Catch ex As EB.WindowsApplicationException
-            CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
+        Catch ex As Exceptions.WindowsApplicationException
+            Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
             Throw
 
         Catch ex As Exception
             ' Any other failure is wrapped with this class's PreInit number. A logged error
             ' then identifies both the step and the phase.
-            Dim ex2 As New EB.WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase de pré - initialisation de la classe : ", Me.GetType.ToString()), ex)
+            Dim ex2 As New Exceptions.WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase de pré - initialisation de la classe : ", Me.GetType.ToString()), ex)
             ex2.ErrorNumber = enuExceptionNumber.AU3x8113_PreInit_Error
             Trace.TraceError(String.Concat("Error : ", ex2.ToString))
-            CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
+            Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
             Throw ex2
         End Try
 
-        CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
+        Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
         Return MyBase.PreInit
     End Function
 
@@ -123,51 +121,51 @@ Friend Class AU3x8113
     ''' unchanged.
     ''' </summary>
     Public Overrides Function Init() As AssignedUnit.ReadyState
-        CPWT.TraceHelp.DebutTrace(Me.GetType.ToString(), "Init")
+        Tools.TraceHelp.DebutTrace(Me.GetType.ToString(), "Init")
 
-        Dim fi As EC.FileInfos
+        Dim fi As PluginComponent.FileInfos
 
         Try
-            Dim fos As New EC.FolderInfos With {
+            Dim fos As New PluginComponent.FolderInfos With {
                 .SourceFolder = Paths.SourceFilePath,
                 .DestinationFolder = Paths.WorkingFolder(Resources)
             }
 
-            fi = New EC.FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
+            fi = New PluginComponent.FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
 
             fos.FileInfosList.Add(fi)
 
-            EF.FileCopy(fos)
+            PluginComponent.FileSystem.FileCopy(fos)
 
             ' The path is built from the same resource name used for the copy's destination.
             ' Both must use the same key for the opened file to be the copy.
-            Me.document = CPW.AssignedUnits.My.Component.ApplicationManager.Application.Documents.Open(Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")))
+            Me.document = AUWord.AssignedUnits.My.Component.ApplicationManager.Application.Documents.Open(Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")))
 
             ' Activated so that the view and parameter calls below act on this document.
             Me.document.Activate()
 
-            CPW.AssignedUnits.My.Component.Init.ManageInitialView(Paths)
+            AUWord.AssignedUnits.My.Component.Init.ManageInitialView(Paths)
 
-            CPW.AssignedUnits.My.Component.Init.SaveParamDocument(Me.userParameters)
+            AUWord.AssignedUnits.My.Component.Init.SaveParamDocument(Me.userParameters)
 
-            CPW.AssignedUnits.My.Component.Init.FinalTasks(Me.Resources, Me.Paths)
+            AUWord.AssignedUnits.My.Component.Init.FinalTasks(Me.Resources, Me.Paths)
 
-        Catch ex As EB.WindowsApplicationException
-            CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "Init")
+        Catch ex As Exceptions.WindowsApplicationException
+            Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "Init")
             Throw
 
         Catch ex As Exception
-            Dim ex2 As New EB.WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase d'initialisation de la classe : ", Me.GetType.ToString()), ex)
+            Dim ex2 As New Exceptions.WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase d'initialisation de la classe : ", Me.GetType.ToString()), ex)
             ex2.ErrorNumber = enuExceptionNumber.AU3x8113_Init_Error
             Trace.TraceError(String.Concat("Error : ", ex2.ToString))
-            CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "Init")
+            Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "Init")
             Throw ex2
 
         Finally
             fi = Nothing
         End Try
 
-        CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "Init")
+        Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "Init")
         Return MyBase.Init
     End Function
 
@@ -180,29 +178,29 @@ Friend Class AU3x8113
     ''' </summary>
     Public Overrides Function InitComplete() As AssignedUnit.ReadyState
         Dim ot = New Tools.OfficeTheme
-        CPWT.TraceHelp.DebutTrace(Me.GetType.ToString(), "InitComplete")
+        Tools.TraceHelp.DebutTrace(Me.GetType.ToString(), "InitComplete")
 
         Try
             ' If Init did not set document, this line throws a NullReferenceException. That is
             ' wrapped as InitComplete_Error.
             Me.documentManager.ParagraphsCount = document.Paragraphs.Count
             Me.initThemeProperties = ot(document.DocumentTheme)
-        Catch ex As EB.WindowsApplicationException
-            CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "InitComplete")
+        Catch ex As Exceptions.WindowsApplicationException
+            Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "InitComplete")
             Throw
 
         Catch ex As Exception
-            Dim ex2 As New EB.WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase d'initialisation de la classe : ", Me.GetType.ToString()), ex)
+            Dim ex2 As New Exceptions.WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase d'initialisation de la classe : ", Me.GetType.ToString()), ex)
             ex2.ErrorNumber = enuExceptionNumber.AU3x8113_InitComplete_Error
             Trace.TraceError(String.Concat("Error : ", ex2.ToString))
-            CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "InitComplete")
+            Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "InitComplete")
             Throw ex2
 
         Finally
 
         End Try
 
-        CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "InitComplete")
+        Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "InitComplete")
         Return MyBase.InitComplete
 
     End Function
@@ -218,79 +216,79 @@ Friend Class AU3x8113
     Public Overrides Function PreTest() As AssignedUnit.ReadyState
         Dim state As AssignedUnit.ReadyState
 
-        CPWT.TraceHelp.DebutTrace(Me.GetType.ToString(), "PreTest")
+        Tools.TraceHelp.DebutTrace(Me.GetType.ToString(), "PreTest")
 
         Try
-            state = CPW.AssignedUnits.My.Component.PreTest.CommonTasks(Me.Resources, False)
+            state = AUWord.AssignedUnits.My.Component.PreTest.CommonTasks(Me.Resources, False)
             If state.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
-                CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
+                Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return state
             End If
 
-            CPW.AssignedUnits.My.Component.ApplicationManager.Activate()
+            AUWord.AssignedUnits.My.Component.ApplicationManager.Activate()
 
-            state = CPW.AssignedUnits.My.Component.PreTest.GetDocument(Me.Resources, document, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
+            state = AUWord.AssignedUnits.My.Component.PreTest.GetDocument(Me.Resources, document, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
             If state.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
-                CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
-                Return state
-
-            End If
-
-            state = CPW.AssignedUnits.My.Component.PreTest.IsDocumentActive(Resources, document)
-            If state.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
-                CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
+                Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return state
 
             End If
 
-            state = CPW.AssignedUnits.My.Component.PreTest.ViewIncorrect(Me.Resources)
+            state = AUWord.AssignedUnits.My.Component.PreTest.IsDocumentActive(Resources, document)
             If state.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
-                CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
+                Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
+                Return state
+
+            End If
+
+            state = AUWord.AssignedUnits.My.Component.PreTest.ViewIncorrect(Me.Resources)
+            If state.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
+                Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return state
 
             End If
 
             ' Both bookmarks "e01" and "s01" are passed in one call.
-            state = CPW.AssignedUnits.My.Component.PreTest.BookmarkExists(Resources, document, {"e01", "s01"})
+            state = AUWord.AssignedUnits.My.Component.PreTest.BookmarkExists(Resources, document, {"e01", "s01"})
             If state.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
-                CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
+                Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return state
 
             End If
 
             ' Compared against the count stored in documentManager during InitComplete.
-            state = CPW.AssignedUnits.My.Component.PreTest.IsNumberparagraphOK(Resources, document, Me.documentManager)
+            state = AUWord.AssignedUnits.My.Component.PreTest.IsNumberparagraphOK(Resources, document, Me.documentManager)
             If state.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
-                CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
+                Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return state
 
             End If
 
             ' Compared against the theme snapshot from InitComplete, not against a fixed
             ' value.
-            state = CPW.AssignedUnits.My.Component.PreTest.isCorrectTheme(Resources, initThemeProperties, document.DocumentTheme)
+            state = AUWord.AssignedUnits.My.Component.PreTest.isCorrectTheme(Resources, initThemeProperties, document.DocumentTheme)
             If state.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
-                CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
+                Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return state
 
             End If
 
-        Catch ex As EB.WindowsApplicationException
-            CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
+        Catch ex As Exceptions.WindowsApplicationException
+            Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
             Throw
 
         Catch ex As Exception
-            Dim ex2 As New EB.WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase de pré-test de la classe : ", Me.GetType.ToString()), ex)
+            Dim ex2 As New Exceptions.WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase de pré-test de la classe : ", Me.GetType.ToString()), ex)
             ex2.ErrorNumber = enuExceptionNumber.AU3x8113_PreTest_Error
             Trace.TraceError(String.Concat("Error : ", ex2.ToString))
-            CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
+            Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
             Throw ex2
 
         Finally
 
         End Try
 
-        CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
+        Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
         Return MyBase.PreTest
     End Function
 
@@ -306,69 +304,69 @@ Friend Class AU3x8113
         ' Déclarations
         Dim state As AssignedUnit.ReadyState
 
-        CPWT.TraceHelp.DebutTrace(Me.GetType.ToString(), "TestComplete")
+        Tools.TraceHelp.DebutTrace(Me.GetType.ToString(), "TestComplete")
 
         Try
 
             ' When the result is NotOK, open files are closed first. A failed close takes
             ' precedence over the NotOK result. Any other non-OK state returns without closing
             ' anything.
-            state = CPW.AssignedUnits.My.Component.TestComplete.CommonTasks(Me.Resources, False)
+            state = AUWord.AssignedUnits.My.Component.TestComplete.CommonTasks(Me.Resources, False)
             If state.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
                 If state.ReadyState = AssignedUnit.ReadyState.enuReadyState.None Then
-                    Dim closeState As AssignedUnit.ReadyState = CPW.AssignedUnits.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Resources), Me.Paths(Me.Resources, False), Resources)
+                    Dim closeState As AssignedUnit.ReadyState = AUWord.AssignedUnits.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Resources), Me.Paths(Me.Resources, False), Resources)
                     If closeState.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
-                        CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
+                        Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                         Return closeState
                     End If
                 End If
-                CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
+                Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return state
             End If
 
             ' Runs while the working file is still open, before it is closed on the next line.
-            CPW.AssignedUnits.My.Component.TestComplete.RestoreParamDocument(Me.userParameters)
+            AUWord.AssignedUnits.My.Component.TestComplete.RestoreParamDocument(Me.userParameters)
 
-            CPW.AssignedUnits.My.Component.TestComplete.CloseWorkingFile(Me.Resources, 1)
+            AUWord.AssignedUnits.My.Component.TestComplete.CloseWorkingFile(Me.Resources, 1)
 
-            state = CPW.AssignedUnits.My.Component.TestComplete.CloseOtherFiles(Me.Resources)
+            state = AUWord.AssignedUnits.My.Component.TestComplete.CloseOtherFiles(Me.Resources)
             If state.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
-                CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
+                Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return state
             End If
 
             ' Restores the settings saved in PreInit only after the working file and other
             ' files have been closed.
-            CPW.AssignedUnits.My.Component.TestComplete.RestoreUserParameters(Me.userParameters)
+            AUWord.AssignedUnits.My.Component.TestComplete.RestoreUserParameters(Me.userParameters)
 
             ' Runs on the success path as well, so the working and step folders are left with
             ' no open files.
-            state = CPW.AssignedUnits.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Resources), Me.Paths(Me.Resources, False), Resources)
+            state = AUWord.AssignedUnits.My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Resources), Me.Paths(Me.Resources, False), Resources)
             If state.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
-                CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
+                Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return state
             End If
 
-            state = CPW.AssignedUnits.My.Component.TestComplete.FinalTasks(Me.Resources)
+            state = AUWord.AssignedUnits.My.Component.TestComplete.FinalTasks(Me.Resources)
             If state.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok Then
-                CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
+                Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return state
             End If
 
-        Catch ex As EB.WindowsApplicationException
-            CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
+        Catch ex As Exceptions.WindowsApplicationException
+            Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
             Throw
 
         Catch ex As Exception
-            Dim ex2 As New EB.WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase du testcomplete de la classe : ", Me.GetType.ToString()), ex)
+            Dim ex2 As New Exceptions.WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase du testcomplete de la classe : ", Me.GetType.ToString()), ex)
             ex2.ErrorNumber = enuExceptionNumber.AU3x8113_TestComplete_Error
             Trace.TraceError(String.Concat("Error : ", ex2.ToString))
-            CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
+            Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
             Throw ex2
 
         End Try
 
-        CPWT.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
+        Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
         Return MyBase.TestComplete
 
     End Function

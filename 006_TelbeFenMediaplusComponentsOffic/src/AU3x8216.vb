@@ -1,6 +1,6 @@
 #Region " Imports "
 
-Imports EDA = TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.My.Component
+Imports MyComponent = TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.My.Component
 Imports TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit
 Imports TelbeFen.Mediaplus.Components.Office.V2016.Word.AssignedUnits.Tools
 Imports TelbeFen.Common.Exceptions
@@ -84,7 +84,7 @@ Friend Class AU3x8216 : Inherits TelbeFen.Mediaplus.Components.Office.V2016.Word
             Dim objState As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
             ' The application is validated before the working folder is emptied, so a
             ' not-ready state returns with nothing on disk changed.
-            objState = EDA.PreInit.IsValidApplication(Resources)
+            objState = MyComponent.PreInit.IsValidApplication(Resources)
             If objState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return objState
@@ -94,10 +94,10 @@ Friend Class AU3x8216 : Inherits TelbeFen.Mediaplus.Components.Office.V2016.Word
             Client.Plugin.Base.Component.FileSystem.EmptyTheFolder(Paths(Resources, False))
 
             'L'application support doit tourner avant le PreInit
-            EDA.PreInit.CommonTasks(Resources.ApplicationProcessName, Resources)
+            MyComponent.PreInit.CommonTasks(Resources.ApplicationProcessName, Resources)
             ' The settings are captured after the common start-up tasks. TestComplete restores
             ' them from this field.
-            userParameters = EDA.PreInit.SaveUserParameters(Resources)
+            userParameters = MyComponent.PreInit.SaveUserParameters(Resources)
 
         Catch ex As WindowsApplicationException
             ' FinTrace runs before every exit so each DebutTrace stays paired. Exceptions
@@ -145,19 +145,19 @@ Friend Class AU3x8216 : Inherits TelbeFen.Mediaplus.Components.Office.V2016.Word
             objFolderInfos.FileInfosList.Add(SourceAndDestInfos)
             Client.Plugin.Base.Component.FileSystem.FileCopy(objFolderInfos)
 
-            document = EDA.ApplicationManager.Application.Documents.Open(Paths.WorkingFile(Resources, _
+            document = MyComponent.ApplicationManager.Application.Documents.Open(Paths.WorkingFile(Resources, _
                        Resources.GetStringValue("File_DestinationName_1")))
             ' The copy is made the active document before the view and settings calls, which
             ' take no document argument.
             document.Activate()
 
             'Calcul des paramètres spécifiques + Affiche les parametres spécifiques + Affecte les parametres utilisateur
-            EDA.Init.ManageInitialView(Me.Paths)
+            MyComponent.Init.ManageInitialView(Me.Paths)
             ' Uses the settings captured in PreInit.
-            EDA.Init.SaveParamDocument(userParameters)
+            MyComponent.Init.SaveParamDocument(userParameters)
 
             'Mise a jour des informations présentes dans la fenetre de dialogue En cours de l'application
-            EDA.Init.FinalTasks(Resources, Paths)
+            MyComponent.Init.FinalTasks(Resources, Paths)
 
 
         Catch ex As WindowsApplicationException
@@ -197,16 +197,16 @@ Friend Class AU3x8216 : Inherits TelbeFen.Mediaplus.Components.Office.V2016.Word
             Dim state As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
             ' The checks run in a fixed order. The first state that is not Ready is returned,
             ' and the later checks are skipped.
-            state = EDA.PreTest.CommonTasks(Resources, False)
+            state = MyComponent.PreTest.CommonTasks(Resources, False)
             If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
             ' The application is brought to the front before the document checks.
-            EDA.ApplicationManager.Activate()
+            MyComponent.ApplicationManager.Activate()
 
-            state = EDA.PreTest.GetDocument(Resources, document, Paths.WorkingFile(Resources, _
+            state = MyComponent.PreTest.GetDocument(Resources, document, Paths.WorkingFile(Resources, _
                        Resources.GetStringValue("File_DestinationName_1")), Paths)
             If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
@@ -214,13 +214,13 @@ Friend Class AU3x8216 : Inherits TelbeFen.Mediaplus.Components.Office.V2016.Word
             End If
 
 
-            state = EDA.PreTest.IsDocumentActive(Resources, document)
+            state = MyComponent.PreTest.IsDocumentActive(Resources, document)
             If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
-            state = EDA.PreTest.ViewIncorrect(Resources)
+            state = MyComponent.PreTest.ViewIncorrect(Resources)
             If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
@@ -229,7 +229,7 @@ Friend Class AU3x8216 : Inherits TelbeFen.Mediaplus.Components.Office.V2016.Word
 
             ' All four bookmarks must be present in the exercise document before grading.
             ' These names must match the ones in the source file.
-            state = EDA.PreTest.BookmarkExists(Resources, document, New String() {"e01", "s01", "s02", "t01"})
+            state = MyComponent.PreTest.BookmarkExists(Resources, document, New String() {"e01", "s01", "s02", "t01"})
             If state.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
@@ -270,11 +270,11 @@ Friend Class AU3x8216 : Inherits TelbeFen.Mediaplus.Components.Office.V2016.Word
         Try
             Dim objState As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
             ' A state that is not Ready but also not Failed is returned without any cleanup.
-            objState = EDA.TestComplete.CommonTasks(Resources, False)
+            objState = MyComponent.TestComplete.CommonTasks(Resources, False)
             If objState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 If objState.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim objState2 As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = _
-                           EDA.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
+                           MyComponent.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
                     If objState2.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return objState2
@@ -286,10 +286,10 @@ Friend Class AU3x8216 : Inherits TelbeFen.Mediaplus.Components.Office.V2016.Word
 
             ' Document settings are restored while the working file is still open. The file is
             ' closed only afterwards.
-            EDA.TestComplete.RestoreParamDocument(userParameters)
-            EDA.TestComplete.CloseWorkingFile(Resources, 1)
+            MyComponent.TestComplete.RestoreParamDocument(userParameters)
+            MyComponent.TestComplete.CloseWorkingFile(Resources, 1)
 
-            objState = EDA.TestComplete.CloseOtherFiles(Resources)
+            objState = MyComponent.TestComplete.CloseOtherFiles(Resources)
             If objState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return objState
@@ -297,15 +297,15 @@ Friend Class AU3x8216 : Inherits TelbeFen.Mediaplus.Components.Office.V2016.Word
 
             ' Reached only if CloseOtherFiles reported Ready. An earlier return leaves the
             ' settings saved in PreInit unrestored.
-            EDA.TestComplete.RestoreUserParameters(userParameters)
+            MyComponent.TestComplete.RestoreUserParameters(userParameters)
             ' Same folder pair as the cleanup on the Failed path above.
-            objState = EDA.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
+            objState = MyComponent.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
             If objState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return objState
             End If
 
-            objState = EDA.TestComplete.FinalTasks(Resources)
+            objState = MyComponent.TestComplete.FinalTasks(Resources)
             If objState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return objState

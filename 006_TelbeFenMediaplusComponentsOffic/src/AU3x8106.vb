@@ -65,9 +65,6 @@ Partial Friend Class AU3x8106
     ''' V1.0 - 31-10-2013 - 
     ''' Création
     ''' </history>
-    ''' <requirements>
-    ''' #4045
-    ''' </requirements>
     Protected Shadows Property Paths As TelbeFen.Mediaplus.Components.Office.V2016.Word.Component.Paths
         Get
             ' CType throws InvalidCastException if pioPaths holds a Paths object that is not
@@ -97,7 +94,6 @@ Partial Friend Class AU3x8106
     '''<summary>Tâches de pré-initialisation du composant</summary>
     ''' <returns>ReadyState</returns>
     ''' <remarks>également méthode ovverride de la méthode preinit</remarks>
-    ''' <requirements>#4671, #4679</requirements>
     Public Overrides Function PreInit() As AssignedUnit.ReadyState
 
         ' Every exit path calls FinTrace: each early return, both catch blocks and the normal
@@ -158,7 +154,6 @@ Partial Friend Class AU3x8106
     ''' <history>
     ''' V1.4 - 08-06-2015 - Création
     ''' </history>
-    ''' <requirements>#4520</requirements>
     Public Overrides Function Init() As AssignedUnit.ReadyState
 
         TraceHelp.DebutTrace(Me.GetType().ToString, "Init")
@@ -221,7 +216,6 @@ Partial Friend Class AU3x8106
     '''<summary>Tâches de pré-appel de la méthode d'execution du composant,utilisées pour initialiser le composant</summary>
     '''<returns>ReadyState</returns>
     '''<remarks>également méthode ovverride de la méthode pretest</remarks>
-    '''<requirements>#4671, #4680, #4729</requirements>
     Public Overrides Function PreTest() As ReadyState
 
         TraceHelp.DebutTrace(Me.GetType().ToString(), "PreTest")
@@ -273,7 +267,7 @@ Partial Friend Class AU3x8106
                 Return rdsPreTest
             End If
 
-            ' #5865 On ne sauvegarde pas le document à cet endroit dans le pré-test car on a constaté par ailleurs   
+            ' On ne sauvegarde pas le document à cet endroit dans le pré-test car on a constaté par ailleurs   
             ' qu'il ne le faisait pas à d'autres endroits.
             ' Pour bien faire, ça serait même à sauvegarder dans le test.
 
@@ -312,7 +306,6 @@ Partial Friend Class AU3x8106
     ''' V2.1 - 08-08-2015 - 
     ''' Création
     ''' </history>
-    ''' <requirements>#5105</requirements>
     Public Overrides Function TestComplete() As AssignedUnit.ReadyState
 
         TraceHelp.DebutTrace(Me.GetType().ToString, "TestComplete")

@@ -139,7 +139,7 @@ Friend NotInheritable Class PreInit
         TraceHelp.DebutTrace("PreInit", "IsApplicationStarted")
 
         Try
-            'Bug #25592 - Le pointeur us ne disparaît pas au cours de l’édition d’un document dans Word.
+            'Le pointeur us ne disparaît pas au cours de l’édition d’un document dans Word.
             Dim listProcess As New List(Of Process)
             ' Refresh discards the cached information held by each Process object.
             listProcess.AddRange(Process.GetProcessesByName("WINWORD"))

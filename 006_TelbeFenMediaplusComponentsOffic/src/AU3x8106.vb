@@ -168,8 +168,8 @@ Partial Friend Class AU3x8106
 
             ' Définition du nom du fichier
 
-            fleinf = New FileInfos(CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_SourceName_1"),
-                    CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            fleinf = New FileInfos(Resources.GetStringValue("File_SourceName_1"),
+                    Resources.GetStringValue("File_DestinationName_1"))
             ' The key File_DestinationName_1 names the copy here, the file opened below and
             ' the file PreTest looks for. All three uses must stay the same key.
             fldinf.FileInfosList.Add(fleinf)
@@ -178,7 +178,7 @@ Partial Friend Class AU3x8106
             ' The copied file in the working folder is opened, not the source, so grading
             ' never alters the exercise's source file.
             Me.document = CType(My.Component.ApplicationManager.Application,
-                                Microsoft.Office.Interop.Word._Application).Documents.Open(Me.Paths.WorkingFile(Resources, CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1")))
+                                Microsoft.Office.Interop.Word._Application).Documents.Open(Me.Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")))
             CType(Me.document, Microsoft.Office.Interop.Word._Document).Activate()
 
             My.Component.Init.ManageInitialView(Me.Paths)
@@ -233,7 +233,7 @@ Partial Friend Class AU3x8106
 
             'Récupération et activation du document
             rdsPreTest =
-            My.Component.PreTest.GetDocument(Me.Resources, Me.document, Me.Paths.WorkingFile(Resources, CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1")), Me.Paths)
+            My.Component.PreTest.GetDocument(Me.Resources, Me.document, Me.Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Me.Paths)
             If rdsPreTest.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return rdsPreTest

@@ -124,8 +124,8 @@ Friend Class AU3x8115
 
             ' File_DestinationName_1 is read again below to open the copy, so both uses must name
             ' the same file.
-            fileNameSource = New FileInfos(CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_SourceName_1"), _
-                                                      CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            fileNameSource = New FileInfos(Resources.GetStringValue("File_SourceName_1"), _
+                                                      Resources.GetStringValue("File_DestinationName_1"))
 
 
             folderInfos.FileInfosList.Add(fileNameSource)
@@ -133,7 +133,7 @@ Friend Class AU3x8115
 			FileSystem.FileCopy(folderInfos)
 
             'ouverture du document word
-            document = My.Component.ApplicationManager.Application.Documents.Open(Paths.WorkingFile(Me.Resources, CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1")))
+            document = My.Component.ApplicationManager.Application.Documents.Open(Paths.WorkingFile(Me.Resources, Resources.GetStringValue("File_DestinationName_1")))
             ' Made the active document before the view and settings steps below run.
             document.Activate()
 			' Manage initial view

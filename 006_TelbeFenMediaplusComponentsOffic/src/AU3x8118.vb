@@ -321,7 +321,7 @@ Friend Class AU3x8118
                 result.Score = 0
                 ' CType throws if Resources is not a V1.ResourceManager. That surfaces as
                 ' AU3x8118_Test_Error rather than as a score.
-                result.Message = CType(Me.Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_SRF")
+                result.Message = Me.Resources.GetStringValue("Html_Response_SRF")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
                 ' A missing magnifier is a failed attempt, not a fault. The score is 0 and the
                 ' phase still returns Ok, so the caller gets a scored result rather than an

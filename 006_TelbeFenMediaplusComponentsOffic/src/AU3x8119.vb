@@ -187,7 +187,7 @@ Friend Class AU3x8119
             ' error from Word.
             If My.Component.ApplicationManager.Application.Documents.Count = 0 Then
                 result.Score = 0
-                result.Message = CType(Me.Resources, Base.V1.ResourceManager).GetStringValue("Html_Response_SRF")
+                result.Message = Me.Resources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_SRF")
                 Return New AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -196,7 +196,7 @@ Friend Class AU3x8119
             ' path means the trainee saved or opened an existing file, which scores 0.
             If My.Component.ApplicationManager.Application.ActiveDocument.Path <> String.Empty Then
                 result.Score = 0
-                result.Message = CType(Me.Resources, Base.V1.ResourceManager).GetStringValue("Html_Response_B")
+                result.Message = Me.Resources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
                 Return New AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -205,7 +205,7 @@ Friend Class AU3x8119
             ' document.
             If isBasedOnTemplate(My.Component.ApplicationManager.Application.ActiveDocument) = True Then
                 result.Score = 0
-                result.Message = CType(Me.Resources, Base.V1.ResourceManager).GetStringValue("Html_Response_C")
+                result.Message = Me.Resources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_C")
                 Return New AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If

@@ -92,12 +92,12 @@ Friend Class AU3x8208
             Dim folderInfos As New FolderInfos() With {.SourceFolder = Paths.SourceFilePath, .DestinationFolder = Paths.WorkingFolder(Me.Resources)}
             ' The destination name key must stay the same as the one PreTest uses to find the
             ' working file again.
-            [structure] = New FileInfos(CType(Me.Resources, V1.ResourceManager).GetStringValue("File_SourceName_1"), CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            [structure] = New FileInfos(Me.Resources.GetStringValue("File_SourceName_1"), Me.Resources.GetStringValue("File_DestinationName_1"))
             folderInfos.FileInfosList.Add([structure])
             FileSystem.FileCopy(folderInfos)
 
             'Ouvrir le document word
-            document = My.Component.ApplicationManager.Application.Documents.Open(Paths.WorkingFile(Resources, CType(Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1")))
+            document = My.Component.ApplicationManager.Application.Documents.Open(Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")))
             document.Activate()
 
             My.Component.Init.ManageInitialView(Paths)
@@ -138,7 +138,7 @@ Friend Class AU3x8208
             My.Component.ApplicationManager.Activate()
 
             'Récupérer le document
-            readyState = My.Component.PreTest.GetDocument(Resources, document, Paths.WorkingFile(Resources, CType(Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1")), Paths)
+            readyState = My.Component.PreTest.GetDocument(Resources, document, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
             If Not readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return readyState

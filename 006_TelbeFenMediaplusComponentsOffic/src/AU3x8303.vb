@@ -139,13 +139,13 @@ Class AU3x8303
 
             ' The same destination name key is used later to open the file, so the document
             ' opened is the copy and not the source.
-            oFileInfos = New FileInfos(CType(Resources, Base.V1.ResourceManager).GetStringValue("File_SourceName_1"), CType(Resources, Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            oFileInfos = New FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
             oFolderInfos.FileInfosList.Add(oFileInfos)
 
             ' The copy must finish before the Open below, which reads the copied file.
             Base.Component.FileSystem.FileCopy(oFolderInfos)
 
-            document = My.Component.ApplicationManager.Application.Documents.Open(Paths.WorkingFile(Resources, CType(Resources, Base.V1.ResourceManager).GetStringValue("File_DestinationName_1")))
+            document = My.Component.ApplicationManager.Application.Documents.Open(Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")))
             ' Made the active document before the initial view and document settings are
             ' applied.
             document.Activate()

@@ -116,8 +116,8 @@ Friend Class AU3x8308
             sourceFolderRoot.SourceFolder = Me.Paths.SourceFilePath
             sourceFolderRoot.DestinationFolder = Me.Paths.WorkingFolder(Me.Resources)
 
-            Dim infos As New PluginComponent.FileInfos(CType(Me.Resources, V1.ResourceManager).GetStringValue("File_SourceName_1"),
-                                                  CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            Dim infos As New PluginComponent.FileInfos(Me.Resources.GetStringValue("File_SourceName_1"),
+                                                  Me.Resources.GetStringValue("File_DestinationName_1"))
 
             sourceFolderRoot.FileInfosList.Add(infos)
             ' The copy must finish before the document is opened from the working folder.

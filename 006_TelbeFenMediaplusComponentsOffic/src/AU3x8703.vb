@@ -134,8 +134,8 @@ Class AU3x8703
                 ' These two write times are the baselines Test compares against, so they must be
                 ' read before the learner can save. If no document is open, both keep the DateTime
                 ' default and Test compares the files against that value.
-                documentDateTime = File.GetLastWriteTime(Path.Combine(Paths.WorkingFolder(Resources), CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1")))
-                templateDateTime = File.GetLastWriteTime(Path.Combine(Paths.SourceFolder(Resources, False), CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_2")))
+                documentDateTime = File.GetLastWriteTime(Path.Combine(Paths.WorkingFolder(Resources), Me.Resources.GetStringValue("File_DestinationName_1")))
+                templateDateTime = File.GetLastWriteTime(Path.Combine(Paths.SourceFolder(Resources, False), Me.Resources.GetStringValue("File_DestinationName_2")))
             End If
 
         Catch ex As Exceptions.WindowsApplicationException
@@ -173,7 +173,7 @@ Class AU3x8703
             My.Component.ApplicationManager.Activate()
 
             'Le document de travail ne doit pas être ouvert
-            objReadyState = My.Component.PreTest.hasDocument(Paths.WorkingFolder(Resources), CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"), Resources)
+            objReadyState = My.Component.PreTest.hasDocument(Paths.WorkingFolder(Resources), Me.Resources.GetStringValue("File_DestinationName_1"), Resources)
             ' The working document is checked before the template, so when both apply only the
             ' document's state is returned.
             If (objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
@@ -182,7 +182,7 @@ Class AU3x8703
             End If
 
             'Le modèle ne doit pas être ouvert
-            objReadyState = My.Component.PreTest.hasTemplate(Paths.SourceFolder(Resources, False), CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_2"), Resources)
+            objReadyState = My.Component.PreTest.hasTemplate(Paths.SourceFolder(Resources, False), Me.Resources.GetStringValue("File_DestinationName_2"), Resources)
             If (objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return (objReadyState)
@@ -228,7 +228,7 @@ Class AU3x8703
             ' Retour     : AssignedUnit.ReadyState
             '----------------------------------------------------------------------------------------------------
             'Appel GetOpenedDocument (fichier déjà ouvert)
-            document = GetOpenedDocument(CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"), False)
+            document = GetOpenedDocument(Me.Resources.GetStringValue("File_DestinationName_1"), False)
             ' A working document that is still open always scores 0. The entry check only picks
             ' the message: Html_Response_SRF if the entry remains, else Html_Response_D. The
             ' timestamps are not checked on this path.
@@ -236,7 +236,7 @@ Class AU3x8703
 
                 If HasBuildingBlockEntry(document, Me.Resources) Then 'Ok l'utilisateur n'a pas validé l'exercice
                     result.Score = 0
-                    result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_SRF")
+                    result.Message = Me.Resources.GetStringValue("Html_Response_SRF")
                     TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_SRF")
                     ' The ready state is Ok whenever grading finished. Pass or fail is carried
                     ' only by result.Score, which is always 0 or 100.
@@ -244,28 +244,28 @@ Class AU3x8703
                 End If
 
                 result.Score = 0
-                result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_D")
+                result.Message = Me.Resources.GetStringValue("Html_Response_D")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_D")
                 Return (New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok))
             End If
 
             'Le document ne doit pas avoir été modifié 
-            If (System.IO.File.GetLastWriteTime(Path.Combine(Paths.WorkingFolder(Resources), CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))) = documentDateTime) Then
+            If (System.IO.File.GetLastWriteTime(Path.Combine(Paths.WorkingFolder(Resources), Me.Resources.GetStringValue("File_DestinationName_1"))) = documentDateTime) Then
                 ' An unchanged write time means the working document was never saved after
                 ' InitComplete, so the attempt scores 0 with Html_Response_B before the template
                 ' is even looked at.
                 result.Score = 0
-                result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_B")
+                result.Message = Me.Resources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
                 Return (New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok))
             End If
 
             'Le modèle ne doit pas avoir été modifié 
-            If (System.IO.File.GetLastWriteTime(Path.Combine(Paths.SourceFolder(Resources, False), CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_2"))) = templateDateTime) Then
+            If (System.IO.File.GetLastWriteTime(Path.Combine(Paths.SourceFolder(Resources, False), Me.Resources.GetStringValue("File_DestinationName_2"))) = templateDateTime) Then
                 ' Same rule for the template: its write time must have moved since InitComplete,
                 ' otherwise Html_Response_C and score 0.
                 result.Score = 0
-                result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_C")
+                result.Message = Me.Resources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_C")
                 Return (New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok))
             End If
@@ -273,14 +273,14 @@ Class AU3x8703
             'Le fichier de travail n'est pas ouvert.
             'Le modèle n'est pas ouvert
             modelDocument = My.Component.ApplicationManager.Application.Documents.Open(
-                        FileName:=System.IO.Path.Combine(Paths.SourceFolder(Resources, False), CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_2")),
+                        FileName:=System.IO.Path.Combine(Paths.SourceFolder(Resources, False), Me.Resources.GetStringValue("File_DestinationName_2")),
                         Visible:=False)
 
             ' The template was opened hidden only to read its entries. The Finally block closes it
             ' without saving, so grading never changes its write time.
             If HasBuildingBlockEntry(modelDocument, Me.Resources) Then 'Ok l'utilisateur n'a pas validé l'exercice
                 result.Score = 0
-                result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_SRF")
+                result.Message = Me.Resources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_SRF")
                 Return (New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok))
             End If

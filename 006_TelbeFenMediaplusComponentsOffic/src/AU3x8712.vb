@@ -162,9 +162,9 @@ Friend Class AU3x8712
             Dim direction As New FolderInfos
             direction.SourceFolder = Paths.SourceFilePath
             direction.DestinationFolder = Paths.WorkingFolder(Me.Resources)
-            info = New FileInfos(CType(Me.Resources, V1.ResourceManager).GetStringValue("File_SourceName_1"), CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            info = New FileInfos(Me.Resources.GetStringValue("File_SourceName_1"), Me.Resources.GetStringValue("File_DestinationName_1"))
             direction.FileInfosList.Add(info)
-            info = New FileInfos(CType(Me.Resources, V1.ResourceManager).GetStringValue("File_SourceName_2"), CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_2"))
+            info = New FileInfos(Me.Resources.GetStringValue("File_SourceName_2"), Me.Resources.GetStringValue("File_DestinationName_2"))
             direction.FileInfosList.Add(info)
 
             ' The copy must finish before Open, because the document is opened from the
@@ -174,7 +174,7 @@ Friend Class AU3x8712
             ' This sets the document field, which PreTest later passes to GetDocument.
             ' Activate makes this copy the active document, and InitComplete works only
             ' through ActiveDocument.
-            Document = My.Component.ApplicationManager.Application.Documents.Open(Paths.WorkingFile(Me.Resources, CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1")))
+            Document = My.Component.ApplicationManager.Application.Documents.Open(Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")))
             Document.Activate()
 
             My.Component.Init.ManageInitialView(Paths)
@@ -238,7 +238,7 @@ Friend Class AU3x8712
                 ' the working folder. If that file was not copied under this name, opening the
                 ' source fails here.
                 My.Component.ApplicationManager.Application.ActiveDocument.MailMerge.OpenDataSource(
-                    Path.Combine(Paths.WorkingFolder(Me.Resources), CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_2")))
+                    Path.Combine(Paths.WorkingFolder(Me.Resources), Me.Resources.GetStringValue("File_DestinationName_2")))
 
                 ' Saving writes the updated fields and the data source link into the working
                 ' copy. The source files are left unchanged.
@@ -295,7 +295,7 @@ Friend Class AU3x8712
             My.Component.ApplicationManager.Activate()
 
             'On vérifie que le document est toujours ouvert et qu'il est le bon
-            state = My.Component.PreTest.GetDocument(Me.Resources, Me.document, Paths.WorkingFile(Me.Resources, CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1")), Paths)
+            state = My.Component.PreTest.GetDocument(Me.Resources, Me.document, Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Paths)
             'Si le doucument n'est pas le bon
             If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Fin de la trace du composant

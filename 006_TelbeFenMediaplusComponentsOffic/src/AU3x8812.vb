@@ -150,8 +150,8 @@ Partial Friend Class AU3x8812
 
             'Dans le paramétrage du fichier xml, mettre le fichier vierge dans le Dossier correspondant, VIERGES.
             ioFIleInfos = New TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileInfos( _
-                        CType(Me.Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_SourceName_1"), _
-                        CType(Me.Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+                        Me.Resources.GetStringValue("File_SourceName_1"), _
+                        Me.Resources.GetStringValue("File_DestinationName_1"))
 
             ' The list holds this single file, so only one file is copied.
             ioFolderInfos.FileInfosList.Add(ioFIleInfos)
@@ -162,7 +162,7 @@ Partial Friend Class AU3x8812
             TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileSystem.FileCopy(ioFolderInfos)
 
             'Ouverture du document.
-            My.Component.ApplicationManager.Application.Documents.Open(Paths.WorkingFile(Me.Resources, CType(Me.Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))).Activate()
+            My.Component.ApplicationManager.Application.Documents.Open(Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1"))).Activate()
 
             'Placement de la vue 
             My.Component.Init.ManageInitialView(Paths)
@@ -296,7 +296,7 @@ Partial Friend Class AU3x8812
             ' document is looked up.
             My.Component.ApplicationManager.Activate()
 
-            enuReadyState = My.Component.PreTest.GetDocument(Me.Resources, document, Paths.WorkingFile(Me.Resources, CType(Me.Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1")), Paths)
+            enuReadyState = My.Component.PreTest.GetDocument(Me.Resources, document, Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Paths)
             If enuReadyState.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return enuReadyState

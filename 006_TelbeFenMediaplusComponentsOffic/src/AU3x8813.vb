@@ -133,11 +133,11 @@ Friend Class AU3x8813
             objFolderInfos.DestinationFolder = Me.Paths.WorkingFolder(Me.Resources)
             ' The destination name read here must match the name used to open the file below
             ' and to find it again in PreTest.
-            objFileInfos = New PluginComponent.FileInfos(CType(Me.Resources, V1.ResourceManager).GetStringValue("File_SourceName_1"), CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            objFileInfos = New PluginComponent.FileInfos(Me.Resources.GetStringValue("File_SourceName_1"), Me.Resources.GetStringValue("File_DestinationName_1"))
             objFolderInfos.FileInfosList.Add(objFileInfos)
             PluginComponent.FileSystem.FileCopy(objFolderInfos)
 
-            document = My.Component.ApplicationManager.Application.Documents.Open(Me.Paths.WorkingFile(Me.Resources, CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1")))
+            document = My.Component.ApplicationManager.Application.Documents.Open(Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")))
             ' This makes the copied document the active one, which InitComplete then switches
             ' to print view and saves.
             document.Activate()
@@ -236,7 +236,7 @@ Friend Class AU3x8813
             My.Component.ApplicationManager.Activate()
 
             'Récupérer le document pour les tests
-            objReadyState = My.Component.PreTest.GetDocument(Me.Resources, document, Me.Paths.WorkingFile(Me.Resources, CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1")), Me.Paths)
+            objReadyState = My.Component.PreTest.GetDocument(Me.Resources, document, Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Me.Paths)
             If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return objReadyState

@@ -127,7 +127,7 @@ Friend Class AU3x6608
             'Iteration sur Filecopy
             'Passage du Nom du fichier source et du nom du fichier de destination
 
-            loFileInfos = New FileInfos(CType(Resources, V1.ResourceManager).GetStringValue("File_SourceName_1"), CType(Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            loFileInfos = New FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
             ' Only one source and destination pair is copied, both names read from the
             ' resources.
             oFolderInfo.FileInfosList.Add(loFileInfos)
@@ -137,7 +137,7 @@ Friend Class AU3x6608
             FileSystem.FileCopy(oFolderInfo)
 
             'Ouverture du document Word
-            document = ApplicationManager.Application.Documents.Open(Paths.WorkingFile(Resources, CType(Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1")))
+            document = ApplicationManager.Application.Documents.Open(Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")))
 
             'Activation du documanet contenant les erreurs
             document.Activate()
@@ -215,7 +215,7 @@ Friend Class AU3x6608
             'Activation Word
             ApplicationManager.Activate()
             'Ouverture du document
-            oInitStatus = My.Component.PreTest.GetDocument(Resources, Me.document, Paths.WorkingFile(Resources, CType(Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1")), Paths)
+            oInitStatus = My.Component.PreTest.GetDocument(Resources, Me.document, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
             If oInitStatus.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace([GetType].ToString, "PreTest")
                 Return oInitStatus

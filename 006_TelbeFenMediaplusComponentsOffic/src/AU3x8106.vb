@@ -177,8 +177,7 @@ Partial Friend Class AU3x8106
 
             ' The copied file in the working folder is opened, not the source, so grading
             ' never alters the exercise's source file.
-            Me.document = CType(My.Component.ApplicationManager.Application,
-                                Microsoft.Office.Interop.Word._Application).Documents.Open(Me.Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")))
+            Me.document = My.Component.ApplicationManager.Application.Documents.Open(Me.Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")))
             CType(Me.document, Microsoft.Office.Interop.Word._Document).Activate()
 
             My.Component.Init.ManageInitialView(Me.Paths)

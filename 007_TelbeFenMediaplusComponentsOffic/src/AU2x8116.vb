@@ -97,17 +97,17 @@ Friend Class AU2x8116
                 Return result
             End If
 
-        Catch rapExc As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
             Throw
 
         Catch exc As Exception
-            Dim rapExc As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " + Me.GetType().ToString(), exc)
-            rapExc.ErrorNumber = enuExceptionNumber.AU2x8116_preinit_error
-            Trace.TraceError("Error : " + rapExc.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " + Me.GetType().ToString(), exc)
+            newEx.ErrorNumber = enuExceptionNumber.AU2x8116_preinit_error
+            Trace.TraceError("Error : " + newEx.ToString)
 
             Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
-            Throw rapExc
+            Throw newEx
         End Try
 
         Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
@@ -164,16 +164,16 @@ Friend Class AU2x8116
             ' Tâches Finales
             My.Component.Init.FinalTasks(Resources, Paths, savedUserParameters)
 
-        Catch rapExc As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             Tracehelp.FinTrace(Me.GetType().ToString(), "Init")
             Throw
 
         Catch exc As Exception
-            Dim rapExc As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, exc)
-            rapExc.ErrorNumber = enuExceptionNumber.AU2x8116_init_error
-            Trace.TraceError("Error : " & rapExc.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, exc)
+            newEx.ErrorNumber = enuExceptionNumber.AU2x8116_init_error
+            Trace.TraceError("Error : " & newEx.ToString)
             Tracehelp.FinTrace(Me.GetType().ToString(), "Init")
-            Throw rapExc
+            Throw newEx
 
         Finally
             fic = Nothing
@@ -217,16 +217,16 @@ Friend Class AU2x8116
                 Return result
             End If
 
-        Catch rapExc As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             Tracehelp.FinTrace(Me.GetType().ToString(), "InitComplete")
             Throw
 
         Catch exc As Exception
-            Dim rapExc As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " + Me.GetType().ToString(), exc)
-            rapExc.ErrorNumber = enuExceptionNumber.AU2x8116_initcomplete_error
-            Trace.TraceError("Error : " + rapExc.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " + Me.GetType().ToString(), exc)
+            newEx.ErrorNumber = enuExceptionNumber.AU2x8116_initcomplete_error
+            Trace.TraceError("Error : " + newEx.ToString)
             Tracehelp.FinTrace(Me.GetType().ToString(), "InitComplete")
-            Throw rapExc
+            Throw newEx
         End Try
 
         Tracehelp.FinTrace(Me.GetType().ToString(), "InitComplete")
@@ -329,16 +329,16 @@ Friend Class AU2x8116
                 Return result
             End If
 
-        Catch rapExc As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
             Throw
 
         Catch exc As Exception
-            Dim rapExc As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " + Me.GetType().ToString(), exc)
-            rapExc.ErrorNumber = enuExceptionNumber.AU2x8116_pretest_error
-            Trace.TraceError("Error : " + rapExc.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " + Me.GetType().ToString(), exc)
+            newEx.ErrorNumber = enuExceptionNumber.AU2x8116_pretest_error
+            Trace.TraceError("Error : " + newEx.ToString)
             Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
-            Throw rapExc
+            Throw newEx
 
         Finally
             dialogBoxHelper = Nothing
@@ -409,16 +409,16 @@ Friend Class AU2x8116
             result.Score = 100
             result.Message = Resources.HtmlWellDone
 
-        Catch rapExc As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             Tracehelp.FinTrace(Me.GetType().ToString(), "Test")
             Throw
 
         Catch exc As Exception
-            Dim rapExc As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " + Me.GetType.ToString, exc)
-            rapExc.ErrorNumber = enuExceptionNumber.AU2x8116_test_error
-            Trace.TraceError("Error : " + rapExc.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " + Me.GetType.ToString, exc)
+            newEx.ErrorNumber = enuExceptionNumber.AU2x8116_test_error
+            Trace.TraceError("Error : " + newEx.ToString)
             Tracehelp.FinTrace(Me.GetType().ToString(), "Test")
-            Throw rapExc
+            Throw newEx
         Finally
             commonTools = Nothing
         End Try
@@ -507,17 +507,17 @@ Friend Class AU2x8116
                 Return result
             End If
 
-        Catch rapExc As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
             Throw
 
         Catch exc As Exception
-            Dim rapExc As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, exc)
-            rapExc.ErrorNumber = enuExceptionNumber.AU2x8116_testcomplete_error
-            Trace.TraceError("Error : " & rapExc.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, exc)
+            newEx.ErrorNumber = enuExceptionNumber.AU2x8116_testcomplete_error
+            Trace.TraceError("Error : " & newEx.ToString)
 
             Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
-            Throw rapExc
+            Throw newEx
 
         Finally
             ' Cleared even on early returns, so any later phase sees Nothing.
@@ -571,14 +571,14 @@ Friend Class AU2x8116
             Tracehelp.FinTrace(Me.GetType().ToString(), "ShapesOk", "Ok")
             Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
-        Catch rapExc As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             Tracehelp.FinTrace(Me.GetType().ToString(), "ShapesOk")
             Throw
 
         Catch exc As Exception
-            Dim rapExc As New WindowsApplicationException("Une erreur est survenue durant la phase de vérification de la fonction " & "SlidesOk", exc)
-            rapExc.ErrorNumber = enuExceptionNumber.AU2x8116_shapesok_error
-            Trace.TraceError("Error : " + rapExc.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de vérification de la fonction " & "SlidesOk", exc)
+            newEx.ErrorNumber = enuExceptionNumber.AU2x8116_shapesok_error
+            Trace.TraceError("Error : " + newEx.ToString)
             Tracehelp.FinTrace(Me.GetType().ToString(), "ShapesOk")
             Return New ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, messageContent)
 

@@ -116,12 +116,12 @@ Friend Class AU2x8203
       Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
       Throw
     Catch ex As Exception
-      Dim p_up As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, _
+      Dim newEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, _
                                   ex)
-      p_up.ErrorNumber = enuExceptionNumber.AU2x8203_preinit_error
-      Trace.TraceError("Error : " & p_up.ToString)
+      newEx.ErrorNumber = enuExceptionNumber.AU2x8203_preinit_error
+      Trace.TraceError("Error : " & newEx.ToString)
       Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
-      Throw p_up
+      Throw newEx
     End Try
 
     Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
@@ -160,12 +160,12 @@ Friend Class AU2x8203
       Tracehelp.FinTrace(Me.GetType.ToString(), "Init")
       Throw
     Catch ex As Exception
-      Dim p_up As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, _
+      Dim newEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, _
                                       ex)
-      p_up.ErrorNumber = enuExceptionNumber.AU2x8203_init_error
-      Trace.TraceError("Error : " & p_up.ToString)
+      newEx.ErrorNumber = enuExceptionNumber.AU2x8203_init_error
+      Trace.TraceError("Error : " & newEx.ToString)
       Tracehelp.FinTrace(Me.GetType.ToString(), "Init")
-      Throw p_up
+      Throw newEx
     Finally
       fileParam = Nothing
     End Try
@@ -210,12 +210,12 @@ Friend Class AU2x8203
       Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
       Throw
     Catch ex As Exception
-      Dim p_up As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, _
+      Dim newEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, _
                                                 ex)
-      p_up.ErrorNumber = enuExceptionNumber.AU2x8203_initcomplete_error
-      Trace.TraceError("Error : " & p_up.ToString)
+      newEx.ErrorNumber = enuExceptionNumber.AU2x8203_initcomplete_error
+      Trace.TraceError("Error : " & newEx.ToString)
       Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
-      Throw p_up
+      Throw newEx
     Finally
       tagHelper = Nothing
       commonHelper = Nothing
@@ -312,12 +312,12 @@ Friend Class AU2x8203
       Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
       Throw
     Catch ex As Exception
-      Dim p_up As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, _
+      Dim newEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, _
                                   ex)
-      p_up.ErrorNumber = enuExceptionNumber.AU2x8203_pretest_error
-      Trace.TraceError("Error : " & p_up.ToString)
+      newEx.ErrorNumber = enuExceptionNumber.AU2x8203_pretest_error
+      Trace.TraceError("Error : " & newEx.ToString)
       Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
-      Throw p_up
+      Throw newEx
     End Try
 
     Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
@@ -368,12 +368,12 @@ Friend Class AU2x8203
       Tracehelp.FinTrace(Me.GetType.ToString, "Test")
       Throw
     Catch ex As Exception
-      Dim p_up As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, _
+      Dim newEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, _
                                  ex)
-      p_up.ErrorNumber = enuExceptionNumber.AU2x8203_test_error
-      Trace.TraceError("Error : " & p_up.ToString)
+      newEx.ErrorNumber = enuExceptionNumber.AU2x8203_test_error
+      Trace.TraceError("Error : " & newEx.ToString)
       Tracehelp.FinTrace(Me.GetType.ToString, "Test")
-      Throw p_up
+      Throw newEx
     Finally
       text = Nothing
     End Try
@@ -437,12 +437,12 @@ Friend Class AU2x8203
       Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
       Throw
     Catch ex As Exception
-      Dim p_up As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, _
+      Dim newEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, _
                                    ex)
-      p_up.ErrorNumber = enuExceptionNumber.AU2x8203_testcomplete_error
-      Trace.TraceError("Error : " & p_up.ToString)
+      newEx.ErrorNumber = enuExceptionNumber.AU2x8203_testcomplete_error
+      Trace.TraceError("Error : " & newEx.ToString)
       Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
-      Throw p_up
+      Throw newEx
     Finally
       ' References are cleared whatever the outcome, so a later run starts without the old
       ' presentation or tag state.
@@ -524,12 +524,12 @@ Friend Class AU2x8203
       Tracehelp.FinTrace(Me.GetType.ToString, "IsTextRewrite")
       Throw
     Catch ex As Exception
-      Dim p_up As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'analyse du fichier XML", _
+      Dim newEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'analyse du fichier XML", _
                                                                     ex)
-      p_up.ErrorNumber = enuExceptionNumber.AU2x8203_istextrewrite_error
-      Trace.TraceError("Error : " & p_up.ToString)
+      newEx.ErrorNumber = enuExceptionNumber.AU2x8203_istextrewrite_error
+      Trace.TraceError("Error : " & newEx.ToString)
       Tracehelp.FinTrace(Me.GetType.ToString, "IsTextRewrite")
-      Throw p_up
+      Throw newEx
     Finally
       xmlDoc = Nothing
       nsmgr = Nothing
@@ -563,12 +563,12 @@ Friend Class AU2x8203
       Tracehelp.FinTrace(Me.GetType.ToString, "CheckLayout")
       Throw
     Catch ex As Exception
-      Dim p_up As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de la fonction CheckLayout de la classe : " & Me.GetType.ToString, _
+      Dim newEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de la fonction CheckLayout de la classe : " & Me.GetType.ToString, _
                                                                     ex)
-      p_up.ErrorNumber = enuExceptionNumber.AU2x8203_checklayout_error
-      Trace.TraceError("Error : " & p_up.ToString)
+      newEx.ErrorNumber = enuExceptionNumber.AU2x8203_checklayout_error
+      Trace.TraceError("Error : " & newEx.ToString)
       Tracehelp.FinTrace(Me.GetType.ToString, "CheckLayout")
-      Throw p_up
+      Throw newEx
     End Try
   End Function
 

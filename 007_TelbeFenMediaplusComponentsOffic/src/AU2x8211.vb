@@ -110,11 +110,11 @@ Friend Class AU2x8211
             Tracehelp.FinTrace(Me.GetType.ToString(), "PreInit")
             Throw
         Catch oEx As Exception
-            Dim osysEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " + Me.GetType.ToString, oEx)
-            osysEx.ErrorNumber = enuExceptionNumber.AU2x8211_preinit_error
-            Trace.TraceError("Error : " + osysEx.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " + Me.GetType.ToString, oEx)
+            newEx.ErrorNumber = enuExceptionNumber.AU2x8211_preinit_error
+            Trace.TraceError("Error : " + newEx.ToString)
             Tracehelp.FinTrace(Me.GetType.ToString(), "PreInit")
-            Throw osysEx
+            Throw newEx
         End Try
 
         Tracehelp.FinTrace(Me.GetType.ToString(), "PreInit")
@@ -163,11 +163,11 @@ Friend Class AU2x8211
             Tracehelp.FinTrace(Me.GetType.ToString(), "Init")
             Throw
         Catch oEx As Exception
-            Dim osysEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " + Me.GetType.ToString, oEx)
-            osysEx.ErrorNumber = enuExceptionNumber.AU2x8211_init_error
-            Trace.TraceError("Error : " + osysEx.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " + Me.GetType.ToString, oEx)
+            newEx.ErrorNumber = enuExceptionNumber.AU2x8211_init_error
+            Trace.TraceError("Error : " + newEx.ToString)
             Tracehelp.FinTrace(Me.GetType.ToString(), "Init")
-            Throw osysEx
+            Throw newEx
         Finally
             originFiles = Nothing
         End Try
@@ -222,11 +222,11 @@ Friend Class AU2x8211
             Tracehelp.FinTrace(Me.GetType.ToString(), "InitComplete")
             Throw
         Catch oEx As Exception
-            Dim osysEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " + Me.GetType.ToString, oEx)
-            osysEx.ErrorNumber = enuExceptionNumber.AU2x8211_initcomplete_error
-            Trace.TraceError("Error : " + osysEx.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " + Me.GetType.ToString, oEx)
+            newEx.ErrorNumber = enuExceptionNumber.AU2x8211_initcomplete_error
+            Trace.TraceError("Error : " + newEx.ToString)
             Tracehelp.FinTrace(Me.GetType.ToString(), "InitComplete")
-            Throw osysEx
+            Throw newEx
         Finally
             textFrame2 = Nothing
         End Try
@@ -364,11 +364,11 @@ Friend Class AU2x8211
             Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
             Throw
         Catch oEx As Exception
-            Dim osysEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " + Me.GetType.ToString, oEx)
-            osysEx.ErrorNumber = enuExceptionNumber.AU2x8211_pretest_error
-            Trace.TraceError("Error : " + osysEx.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " + Me.GetType.ToString, oEx)
+            newEx.ErrorNumber = enuExceptionNumber.AU2x8211_pretest_error
+            Trace.TraceError("Error : " + newEx.ToString)
             Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
-            Throw osysEx
+            Throw newEx
         End Try
         Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
         Return MyBase.PreTest
@@ -438,11 +438,11 @@ Friend Class AU2x8211
             Tracehelp.FinTrace(Me.GetType.ToString, "Test")
             Throw
         Catch oEx As Exception
-            Dim osysEx As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " + Me.GetType.ToString, oEx)
-            osysEx.ErrorNumber = enuExceptionNumber.AU2x8211_test_error
-            Trace.TraceError("Error : " + osysEx.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " + Me.GetType.ToString, oEx)
+            newEx.ErrorNumber = enuExceptionNumber.AU2x8211_test_error
+            Trace.TraceError("Error : " + newEx.ToString)
             Tracehelp.FinTrace(Me.GetType.ToString, "Test")
-            Throw osysEx
+            Throw newEx
         Finally
             textFrame3 = Nothing
             textFrame4 = Nothing
@@ -512,11 +512,11 @@ Friend Class AU2x8211
             Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
             Throw
         Catch oEx As Exception
-            Dim osysEx As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " + Me.GetType.ToString, oEx)
-            osysEx.ErrorNumber = enuExceptionNumber.AU2x8211_testcomplete_error
-            Trace.TraceError("Error : " + osysEx.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " + Me.GetType.ToString, oEx)
+            newEx.ErrorNumber = enuExceptionNumber.AU2x8211_testcomplete_error
+            Trace.TraceError("Error : " + newEx.ToString)
             Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
-            Throw osysEx
+            Throw newEx
         Finally
             presentation = Nothing
             shapeStateJALRALOR2_3 = Nothing
@@ -565,11 +565,11 @@ Friend Class AU2x8211
             Tracehelp.FinTrace(Me.GetType.ToString, "CompareTextFormat")
             Throw
         Catch oEx As Exception
-            Dim osysEx As New WindowsApplicationException("Une erreur est survenue durant la fonction CompareTextFormat", oEx)
-            osysEx.ErrorNumber = enuExceptionNumber.AU2x8211_comparetextformat_error
-            Trace.TraceError("Error : " + osysEx.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la fonction CompareTextFormat", oEx)
+            newEx.ErrorNumber = enuExceptionNumber.AU2x8211_comparetextformat_error
+            Trace.TraceError("Error : " + newEx.ToString)
             Tracehelp.FinTrace(Me.GetType.ToString, "CompareTextFormat")
-            Throw osysEx
+            Throw newEx
         End Try
     End Function
 
@@ -600,11 +600,11 @@ Friend Class AU2x8211
             Tracehelp.FinTrace(Me.GetType.ToString, "CheckMask")
             Throw
         Catch oEx As Exception
-            Dim osysEx As New WindowsApplicationException("Une erreur est survenue durant la fonction CheckMask", oEx)
-            osysEx.ErrorNumber = enuExceptionNumber.AU2x8211_checkmask_error
-            Trace.TraceError("Error : " + osysEx.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la fonction CheckMask", oEx)
+            newEx.ErrorNumber = enuExceptionNumber.AU2x8211_checkmask_error
+            Trace.TraceError("Error : " + newEx.ToString)
             Tracehelp.FinTrace(Me.GetType.ToString, "CheckMask")
-            Throw osysEx
+            Throw newEx
         End Try
     End Function
 

@@ -97,15 +97,15 @@ Friend Class AU2x8212
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return result
             End If
-        Catch eadex As TelbeFen.Common.Exceptions.WindowsApplicationException
+        Catch wae As TelbeFen.Common.Exceptions.WindowsApplicationException
             Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
             Throw
         Catch ex As System.Exception
-            Dim adex As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType().ToString(), ex)
-            adex.ErrorNumber = CInt(enuExceptionNumber.AU2x8212_preinit_error)
-            Trace.TraceError("Error : " & adex.ToString)
+            Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType().ToString(), ex)
+            newEx.ErrorNumber = CInt(enuExceptionNumber.AU2x8212_preinit_error)
+            Trace.TraceError("Error : " & newEx.ToString)
             Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
-            Throw adex
+            Throw newEx
         End Try
         Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
         Return MyBase.PreInit()
@@ -150,15 +150,15 @@ Friend Class AU2x8212
             ' executer les taches de fin
             My.Component.Init.FinalTasks(Me.Resources, Me.Paths, userParameters)
 
-        Catch eadex As TelbeFen.Common.Exceptions.WindowsApplicationException
+        Catch wae As TelbeFen.Common.Exceptions.WindowsApplicationException
             Tracehelp.FinTrace(Me.GetType.ToString, "Init")
             Throw
         Catch ex As System.Exception
-            Dim adex As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString(), ex)
-            adex.ErrorNumber = CInt(enuExceptionNumber.AU2x8212_init_error)
-            Trace.TraceError("Error : " & adex.ToString)
+            Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString(), ex)
+            newEx.ErrorNumber = CInt(enuExceptionNumber.AU2x8212_init_error)
+            Trace.TraceError("Error : " & newEx.ToString)
             Tracehelp.FinTrace(Me.GetType.ToString, "Init")
-            Throw adex
+            Throw newEx
         Finally
             fic = Nothing
         End Try
@@ -216,15 +216,15 @@ Friend Class AU2x8212
                 Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return result
             End If
-        Catch eadex As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
             Throw
         Catch ex As System.Exception
-            Dim adex As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString(), ex)
-            adex.ErrorNumber = CInt(enuExceptionNumber.AU2x8212_initcomplete_error)
-            Trace.TraceError("Error : " & adex.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString(), ex)
+            newEx.ErrorNumber = CInt(enuExceptionNumber.AU2x8212_initcomplete_error)
+            Trace.TraceError("Error : " & newEx.ToString)
             Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
-            Throw adex
+            Throw newEx
         Finally
             cmn = Nothing
         End Try
@@ -315,15 +315,15 @@ Friend Class AU2x8212
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
             End If
-        Catch eadex As TelbeFen.Common.Exceptions.WindowsApplicationException
+        Catch wae As TelbeFen.Common.Exceptions.WindowsApplicationException
             Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw
         Catch ex As System.Exception
-            Dim adex As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType().ToString(), ex)
-            adex.ErrorNumber = CInt(enuExceptionNumber.AU2x8212_pretest_error)
-            Trace.TraceError("Error : " & adex.ToString)
+            Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType().ToString(), ex)
+            newEx.ErrorNumber = CInt(enuExceptionNumber.AU2x8212_pretest_error)
+            Trace.TraceError("Error : " & newEx.ToString)
             Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
-            Throw adex
+            Throw newEx
         End Try
         Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return MyBase.PreTest()
@@ -402,15 +402,15 @@ Friend Class AU2x8212
             result.Score = 100
             result.Message = Me.Resources.HtmlWellDone
 
-        Catch eadex As TelbeFen.Common.Exceptions.WindowsApplicationException
+        Catch wae As TelbeFen.Common.Exceptions.WindowsApplicationException
             Tracehelp.FinTrace(Me.GetType.ToString, "Test")
             Throw
         Catch ex As System.Exception
-            Dim adex As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType().ToString(), ex)
-            adex.ErrorNumber = CInt(enuExceptionNumber.AU2x8212_test_error)
-            Trace.TraceError("Error : " & adex.ToString)
+            Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType().ToString(), ex)
+            newEx.ErrorNumber = CInt(enuExceptionNumber.AU2x8212_test_error)
+            Trace.TraceError("Error : " & newEx.ToString)
             Tracehelp.FinTrace(Me.GetType.ToString, "Test")
-            Throw adex
+            Throw newEx
         Finally
             ' libération des ressources
             modification = Nothing
@@ -489,15 +489,15 @@ Friend Class AU2x8212
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return result
             End If
-        Catch eadex As TelbeFen.Common.Exceptions.WindowsApplicationException
+        Catch wae As TelbeFen.Common.Exceptions.WindowsApplicationException
             Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw
         Catch ex As System.Exception
-            Dim adex As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType().ToString(), ex)
-            adex.ErrorNumber = CInt(enuExceptionNumber.AU2x8212_testcomplete_error)
-            Trace.TraceError("Error : " & adex.ToString)
+            Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType().ToString(), ex)
+            newEx.ErrorNumber = CInt(enuExceptionNumber.AU2x8212_testcomplete_error)
+            Trace.TraceError("Error : " & newEx.ToString)
             Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
-            Throw adex
+            Throw newEx
         Finally
             ' libération des ressources
             presentation = Nothing
@@ -569,15 +569,15 @@ Friend Class AU2x8212
 
             Return modification
 
-        Catch eadex As TelbeFen.Common.Exceptions.WindowsApplicationException
+        Catch wae As TelbeFen.Common.Exceptions.WindowsApplicationException
             Tracehelp.FinTrace(Me.GetType.ToString, "CheckParagraphs")
             Throw
         Catch ex As System.Exception
-            Dim adex As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la fonction CheckParagraphs", ex)
-            adex.ErrorNumber = CInt(enuExceptionNumber.AU2x8212_checkparagraphs_error)
-            Trace.TraceError("Error : " & adex.ToString)
+            Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la fonction CheckParagraphs", ex)
+            newEx.ErrorNumber = CInt(enuExceptionNumber.AU2x8212_checkparagraphs_error)
+            Trace.TraceError("Error : " & newEx.ToString)
             Tracehelp.FinTrace(Me.GetType.ToString, "CheckParagraphs")
-            Throw adex
+            Throw newEx
         End Try
     End Function
 

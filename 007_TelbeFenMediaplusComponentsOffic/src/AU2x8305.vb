@@ -111,11 +111,11 @@ Friend Class AU2x8305
         Catch ex As Exception
             ' The original exception is kept as the inner exception, and the phase code comes
             ' from enuExceptionNumber.
-            Dim steError As New Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType().ToString(), ex)
-            steError.ErrorNumber = CInt(AU2x8305.enuExceptionNumber.AU2x8305_preinit_error)
-            Trace.TraceError("Error : " & steError.ToString())
+            Dim newEx As New Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType().ToString(), ex)
+            newEx.ErrorNumber = CInt(AU2x8305.enuExceptionNumber.AU2x8305_preinit_error)
+            Trace.TraceError("Error : " & newEx.ToString())
             Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
-            Throw (steError)
+            Throw (newEx)
         End Try
 
         ' Every exit path calls FinTrace exactly once, to pair with DebutTrace.
@@ -174,11 +174,11 @@ Friend Class AU2x8305
             Tracehelp.FinTrace(Me.GetType().ToString(), "Init")
             Throw
         Catch ex As Exception
-            Dim steError As New Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString(), ex)
-            steError.ErrorNumber = CInt(AU2x8305.enuExceptionNumber.AU2x8305_init_error)
-            Trace.TraceError("Error : " & steError.ToString())
+            Dim newEx As New Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString(), ex)
+            newEx.ErrorNumber = CInt(AU2x8305.enuExceptionNumber.AU2x8305_init_error)
+            Trace.TraceError("Error : " & newEx.ToString())
             Tracehelp.FinTrace(Me.GetType().ToString(), "Init")
-            Throw (steError)
+            Throw (newEx)
         Finally
             fiiCurrent = Nothing
         End Try
@@ -221,12 +221,12 @@ Friend Class AU2x8305
             Tracehelp.FinTrace(Me.GetType().ToString(), "InitComplete")
             Throw
         Catch ex As Exception
-            Dim steError As New Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " _
+            Dim newEx As New Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " _
              & Me.GetType().ToString(), ex)
-            steError.ErrorNumber = CInt(AU2x8305.enuExceptionNumber.AU2x8305_initcomplete_error)
-            Trace.TraceError("Error : " & steError.ToString())
+            newEx.ErrorNumber = CInt(AU2x8305.enuExceptionNumber.AU2x8305_initcomplete_error)
+            Trace.TraceError("Error : " & newEx.ToString())
             Tracehelp.FinTrace(Me.GetType().ToString(), "InitComplete")
-            Throw (steError)
+            Throw (newEx)
         Finally
             oCommon = Nothing
         End Try
@@ -326,11 +326,11 @@ Friend Class AU2x8305
             Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
             Throw
         Catch ex As Exception
-            Dim steError As New Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType().ToString(), ex)
-            steError.ErrorNumber = CInt(enuExceptionNumber.AU2x8305_pretest_error)
-            Trace.TraceError("Error : " & steError.ToString())
+            Dim newEx As New Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType().ToString(), ex)
+            newEx.ErrorNumber = CInt(enuExceptionNumber.AU2x8305_pretest_error)
+            Trace.TraceError("Error : " & newEx.ToString())
             Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
-            Throw (steError)
+            Throw (newEx)
         End Try
 
         Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
@@ -366,11 +366,11 @@ Friend Class AU2x8305
             Tracehelp.FinTrace(Me.GetType().ToString(), "Test")
             Throw
         Catch ex As Exception
-            Dim steError As New Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType().ToString(), ex)
-            steError.ErrorNumber = CInt(AU2x8305.enuExceptionNumber.AU2x8305_test_error)
-            Trace.TraceError("Error : " & steError.ToString())
+            Dim newEx As New Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType().ToString(), ex)
+            newEx.ErrorNumber = CInt(AU2x8305.enuExceptionNumber.AU2x8305_test_error)
+            Trace.TraceError("Error : " & newEx.ToString())
             Tracehelp.FinTrace(Me.GetType().ToString(), "Test")
-            Throw (steError)
+            Throw (newEx)
         End Try
 
         Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
@@ -440,11 +440,11 @@ Friend Class AU2x8305
             Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
             Throw
         Catch ex As Exception
-            Dim steError As New Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType().ToString, ex)
-            steError.ErrorNumber = CInt(enuExceptionNumber.AU2x8305_testcomplete_error)
-            Trace.TraceError("Error : " & steError.ToString())
+            Dim newEx As New Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType().ToString, ex)
+            newEx.ErrorNumber = CInt(enuExceptionNumber.AU2x8305_testcomplete_error)
+            Trace.TraceError("Error : " & newEx.ToString())
             Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
-            Throw (steError)
+            Throw (newEx)
         Finally
             ' This runs on every exit, including early returns and exceptions. After it, tag
             ' is Nothing, so this instance cannot run PreTest or Test again.

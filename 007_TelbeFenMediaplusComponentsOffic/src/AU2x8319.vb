@@ -93,7 +93,7 @@ Friend Class AU2x8319
                 Return oReadyState
             End If
 
-        Catch eniex As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             ' A WindowsApplicationException is rethrown unchanged so its own error number is kept.
             ' Other exceptions are wrapped with this phase's number.
             TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
@@ -158,7 +158,7 @@ Friend Class AU2x8319
 
             '-- Exécution des différentes tâches propres à cette classe.
             My.Component.Init.FinalTasks(Me.Resources, Me.Paths, userParameters)
-        Catch eniex As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString(), "Init")
             Throw
         Catch ex As Exception
@@ -212,7 +212,7 @@ Friend Class AU2x8319
                 TraceHelp.FinTrace(Me.GetType.ToString(), "InitComplete")
                 Return oReadyState
             End If
-        Catch eniex As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString(), "InitComplete")
             Throw
         Catch ex As Exception
@@ -296,7 +296,7 @@ Friend Class AU2x8319
                 Return oReadyState
             End If
 
-        Catch eniex As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
             Throw
         Catch ex As Exception
@@ -382,7 +382,7 @@ Friend Class AU2x8319
             ' Only reached with no OLE object and exactly one picture at the reference size.
             result.Message = Me.Resources.HtmlWellDone
 
-        Catch eniex As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString(), "Test")
             Throw
         Catch ex As Exception
@@ -468,7 +468,7 @@ Friend Class AU2x8319
                 Return oReadyState
             End If
 
-        Catch eniex As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
             Throw
         Catch ex As Exception
@@ -512,7 +512,7 @@ Friend Class AU2x8319
 
             Next
 
-        Catch eniex As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString(), "countPicture")
             Throw
         Catch ex As Exception
@@ -579,7 +579,7 @@ Friend Class AU2x8319
             oShape.Height = shape_larg
 
 
-        Catch eniex As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString(), "isJALRALORPicture")
             Throw
         Catch ex As Exception

@@ -93,11 +93,11 @@ Friend Class AU2x8401
         Catch ex As Exception
             ' Any other exception is wrapped with this phase's error number and logged before it
             ' is rethrown. The trace is closed on every exit path.
-            Dim iptException As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString(), ex)
-            iptException.ErrorNumber = enuExceptionNumber.AU2x8401_preinit_error
-            Trace.TraceError("Error : " & iptException.ToString())
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString(), ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU2x8401_preinit_error
+            Trace.TraceError("Error : " & newEx.ToString())
             Tracehelp.FinTrace(Me.GetType.ToString(), "PreInit")
-            Throw iptException
+            Throw newEx
         End Try
         Tracehelp.FinTrace(Me.GetType.ToString(), "PreInit")
         Return MyBase.PreInit()
@@ -138,11 +138,11 @@ Friend Class AU2x8401
             Tracehelp.FinTrace(Me.GetType.ToString(), "Init")
             Throw
         Catch ex As Exception
-            Dim iptException As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString(), ex)
-            iptException.ErrorNumber = enuExceptionNumber.AU2x8401_init_error
-            Trace.TraceError("Error : " & iptException.ToString())
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString(), ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU2x8401_init_error
+            Trace.TraceError("Error : " & newEx.ToString())
             Tracehelp.FinTrace(Me.GetType.ToString(), "Init")
-            Throw iptException
+            Throw newEx
         Finally
             ff = Nothing
         End Try
@@ -185,11 +185,11 @@ Friend Class AU2x8401
             Tracehelp.FinTrace(Me.GetType.ToString(), "InitComplete")
             Throw
         Catch ex As Exception
-            Dim iptException As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString(), ex)
-            iptException.ErrorNumber = enuExceptionNumber.AU2x8401_initcomplete_error
-            Trace.TraceError("Error : " & iptException.ToString())
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString(), ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU2x8401_initcomplete_error
+            Trace.TraceError("Error : " & newEx.ToString())
             Tracehelp.FinTrace(Me.GetType.ToString(), "InitComplete")
-            Throw iptException
+            Throw newEx
         Finally
             objTag = Nothing
             objCommon = Nothing
@@ -253,11 +253,11 @@ Friend Class AU2x8401
             Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
             Throw
         Catch ex As Exception
-            Dim iptException As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString(), ex)
-            iptException.ErrorNumber = enuExceptionNumber.AU2x8401_pretest_error
-            Trace.TraceError("Error : " & iptException.ToString())
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString(), ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU2x8401_pretest_error
+            Trace.TraceError("Error : " & newEx.ToString())
             Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
-            Throw iptException
+            Throw newEx
         End Try
         Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
         Return MyBase.PreTest()
@@ -314,11 +314,11 @@ Friend Class AU2x8401
             Tracehelp.FinTrace(Me.GetType.ToString(), "Test")
             Throw
         Catch ex As Exception
-            Dim iptException As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString(), ex)
-            iptException.ErrorNumber = enuExceptionNumber.AU2x8401_test_error
-            Trace.TraceError("Error : " & iptException.ToString())
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString(), ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU2x8401_test_error
+            Trace.TraceError("Error : " & newEx.ToString())
             Tracehelp.FinTrace(Me.GetType.ToString(), "Test")
-            Throw iptException
+            Throw newEx
         Finally
             objCommon = Nothing
             gray = Nothing
@@ -376,11 +376,11 @@ Friend Class AU2x8401
             Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
             Throw
         Catch ex As Exception
-            Dim iptException As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString(), ex)
-            iptException.ErrorNumber = enuExceptionNumber.AU2x8401_testcomplete_error
-            Trace.TraceError("Error : " & iptException.ToString())
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString(), ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU2x8401_testcomplete_error
+            Trace.TraceError("Error : " & newEx.ToString())
             Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
-            Throw iptException
+            Throw newEx
         Finally
             ' This runs on every exit, including early returns and exceptions, so no presentation
             ' reference outlives the step.

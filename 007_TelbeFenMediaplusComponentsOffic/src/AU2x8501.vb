@@ -105,11 +105,11 @@ Friend Class AU2x8501
             Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
             Throw
         Catch ex As Exception
-            Dim xe As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
-            xe.ErrorNumber = enuExceptionNumber.AU2x8501_preinit_error
-            Trace.TraceError("Error : " & xe.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU2x8501_preinit_error
+            Trace.TraceError("Error : " & newEx.ToString)
             Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
-            Throw xe
+            Throw newEx
         End Try
 
         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
@@ -158,11 +158,11 @@ Friend Class AU2x8501
             Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Init")
             Throw
         Catch ex As Exception
-            Dim xe As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            xe.ErrorNumber = enuExceptionNumber.AU2x8501_init_error
-            Trace.TraceError("Error : " & xe.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU2x8501_init_error
+            Trace.TraceError("Error : " & newEx.ToString)
             Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Init")
-            Throw xe
+            Throw newEx
         Finally
             files = Nothing
         End Try
@@ -198,11 +198,11 @@ Friend Class AU2x8501
             Tools.Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
             Throw
         Catch ex As Exception
-            Dim xe As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            xe.ErrorNumber = enuExceptionNumber.AU2x8501_initcomplete_error
-            Trace.TraceError("Error : " & xe.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU2x8501_initcomplete_error
+            Trace.TraceError("Error : " & newEx.ToString)
             Tools.Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
-            Throw xe
+            Throw newEx
         End Try
 
 
@@ -276,11 +276,11 @@ Friend Class AU2x8501
             Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw
         Catch ex As Exception
-            Dim xe As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
-            xe.ErrorNumber = enuExceptionNumber.AU2x8501_pretest_error
-            Trace.TraceError("Error : " & xe.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU2x8501_pretest_error
+            Trace.TraceError("Error : " & newEx.ToString)
             Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
-            Throw xe
+            Throw newEx
         Finally
             com = Nothing
             masterCustomLayout = Nothing
@@ -360,11 +360,11 @@ Friend Class AU2x8501
             Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test")
             Throw
         Catch ex As Exception
-            Dim xe As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
-            xe.ErrorNumber = enuExceptionNumber.AU2x8501_test_error
-            Trace.TraceError("Error : " & xe.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU2x8501_test_error
+            Trace.TraceError("Error : " & newEx.ToString)
             Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test")
-            Throw xe
+            Throw newEx
         End Try
 
         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
@@ -439,11 +439,11 @@ Friend Class AU2x8501
             Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw
         Catch ex As Exception
-            Dim xe As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
-            xe.ErrorNumber = enuExceptionNumber.AU2x8501_testcomplete_error
-            Trace.TraceError("Error : " & xe.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU2x8501_testcomplete_error
+            Trace.TraceError("Error : " & newEx.ToString)
             Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
-            Throw xe
+            Throw newEx
         Finally
             'Libère la mémoire occupée par l'objet
             presentation = Nothing
@@ -490,11 +490,11 @@ Friend Class AU2x8501
             Tracehelp.FinTrace(Me.GetType.ToString, "CheckMask")
             Throw
         Catch ex As Exception
-            Dim xe As New WindowsApplicationException("Une erreur est survenue durant la fonction CheckLayout", ex)
-            xe.ErrorNumber = enuExceptionNumber.AU2x8501_checkmask_error
-            Trace.TraceError("Error : " & xe.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la fonction CheckLayout", ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU2x8501_checkmask_error
+            Trace.TraceError("Error : " & newEx.ToString)
             Tracehelp.FinTrace(Me.GetType.ToString, "CheckMask")
-            Throw xe
+            Throw newEx
         End Try
     End Function
 End Class

@@ -95,12 +95,12 @@ Class AU2x8520
             Throw
         Catch ex As Exception
             'exception système
-            Dim wape As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " _
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " _
                                                         & Me.GetType().ToString(), ex)
-            wape.ErrorNumber = AU2x8520.enuExceptionNumber.AU2x8520_preinit_error
-            Trace.TraceError("Error : " & wape.ToString())
+            newEx.ErrorNumber = AU2x8520.enuExceptionNumber.AU2x8520_preinit_error
+            Trace.TraceError("Error : " & newEx.ToString())
             Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
-            Throw wape
+            Throw newEx
         End Try
 
         'Fin de la trace
@@ -171,12 +171,12 @@ Class AU2x8520
             Throw
         Catch ex As Exception
             'exception système
-            Dim wape As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " _
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " _
                                                   & Me.GetType().ToString(), ex)
-            wape.ErrorNumber = AU2x8520.enuExceptionNumber.AU2x8520_init_error
-            Trace.TraceError("Error : " & wape.ToString())
+            newEx.ErrorNumber = AU2x8520.enuExceptionNumber.AU2x8520_init_error
+            Trace.TraceError("Error : " & newEx.ToString())
             Tracehelp.FinTrace(Me.GetType().ToString(), "Init")
-            Throw wape
+            Throw newEx
         Finally
             fileInfos = Nothing
         End Try
@@ -219,12 +219,12 @@ Class AU2x8520
             Throw
         Catch ex As Exception
             'exception système
-            Dim wape As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " _
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " _
                                                         & Me.GetType().ToString(), ex)
-            wape.ErrorNumber = AU2x8520.enuExceptionNumber.AU2x8520_initcomplete_error
-            Trace.TraceError("Error : " & wape.ToString())
+            newEx.ErrorNumber = AU2x8520.enuExceptionNumber.AU2x8520_initcomplete_error
+            Trace.TraceError("Error : " & newEx.ToString())
             Tracehelp.FinTrace(Me.GetType().ToString(), "InitComplete")
-            Throw wape
+            Throw newEx
         End Try
 
         'Fin de la trace
@@ -308,12 +308,12 @@ Class AU2x8520
             Throw
         Catch ex As Exception
             'exception système
-            Dim wape As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " _
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " _
                                                         & Me.GetType().ToString(), ex)
-            wape.ErrorNumber = AU2x8520.enuExceptionNumber.AU2x8520_pretest_error
-            Trace.TraceError("Error : " & wape.ToString())
+            newEx.ErrorNumber = AU2x8520.enuExceptionNumber.AU2x8520_pretest_error
+            Trace.TraceError("Error : " & newEx.ToString())
             Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
-            Throw wape
+            Throw newEx
 
         Finally
 
@@ -436,12 +436,12 @@ Class AU2x8520
             Throw
         Catch ex As Exception
             'exception système
-            Dim wape As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " _
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " _
                                                         & Me.GetType().ToString(), ex)
-            wape.ErrorNumber = AU2x8520.enuExceptionNumber.AU2x8520_test_error
-            Trace.TraceError("Error : " & wape.ToString())
+            newEx.ErrorNumber = AU2x8520.enuExceptionNumber.AU2x8520_test_error
+            Trace.TraceError("Error : " & newEx.ToString())
             Tracehelp.FinTrace(Me.GetType().ToString(), "Test")
-            Throw wape
+            Throw newEx
 
         Finally
 
@@ -547,12 +547,12 @@ Class AU2x8520
             Throw
         Catch ex As Exception
             'exception système
-            Dim wape As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " _
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " _
                                                         & Me.GetType().ToString(), ex)
-            wape.ErrorNumber = AU2x8520.enuExceptionNumber.AU2x8520_testcomplete_error
-            Trace.TraceError("Error : " & wape.ToString())
+            newEx.ErrorNumber = AU2x8520.enuExceptionNumber.AU2x8520_testcomplete_error
+            Trace.TraceError("Error : " & newEx.ToString())
             Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
-            Throw wape
+            Throw newEx
         Finally
             ' Cleared on every exit, including exceptions, so no later phase reuses this
             ' presentation reference.

@@ -102,11 +102,11 @@ Friend Class AU2x8606
             Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
             Throw
         Catch e As Exception
-            Dim pprExcp As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType().ToString(), e)
-            pprExcp.ErrorNumber = enuExceptionNumber.AU2x8606_preinit_error
-            Trace.TraceError("Error : " + pprExcp.ToString())
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType().ToString(), e)
+            newEx.ErrorNumber = enuExceptionNumber.AU2x8606_preinit_error
+            Trace.TraceError("Error : " + newEx.ToString())
             Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
-            Throw pprExcp
+            Throw newEx
         End Try
 
         Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
@@ -162,11 +162,11 @@ Friend Class AU2x8606
             Tracehelp.FinTrace(Me.GetType().ToString(), "Init")
             Throw
         Catch e As Exception
-            Dim pprExcp As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString(), e)
-            pprExcp.ErrorNumber = enuExceptionNumber.AU2x8606_init_error
-            Trace.TraceError("Error : " & pprExcp.ToString())
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString(), e)
+            newEx.ErrorNumber = enuExceptionNumber.AU2x8606_init_error
+            Trace.TraceError("Error : " & newEx.ToString())
             Tracehelp.FinTrace(Me.GetType().ToString(), "Init")
-            Throw pprExcp
+            Throw newEx
         Finally
             FileManage = Nothing
         End Try
@@ -208,11 +208,11 @@ Friend Class AU2x8606
             Throw
 
         Catch e As Exception
-            Dim pprExcp As WindowsApplicationException = New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " + Me.GetType().ToString(), e)
-            pprExcp.ErrorNumber = enuExceptionNumber.AU2x8606_initcomplete_error
-            Trace.TraceError("Error : " + pprExcp.ToString())
+            Dim newEx As WindowsApplicationException = New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " + Me.GetType().ToString(), e)
+            newEx.ErrorNumber = enuExceptionNumber.AU2x8606_initcomplete_error
+            Trace.TraceError("Error : " + newEx.ToString())
             Tracehelp.FinTrace(Me.GetType().ToString(), "InitComplete")
-            Throw pprExcp
+            Throw newEx
 
         End Try
 
@@ -273,11 +273,11 @@ Friend Class AU2x8606
             Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
             Throw
         Catch e As Exception
-            Dim pprExcp As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType().ToString(), e)
-            pprExcp.ErrorNumber = enuExceptionNumber.AU2x8606_pretest_error
-            Trace.TraceError("Error : " + pprExcp.ToString())
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType().ToString(), e)
+            newEx.ErrorNumber = enuExceptionNumber.AU2x8606_pretest_error
+            Trace.TraceError("Error : " + newEx.ToString())
             Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
-            Throw pprExcp
+            Throw newEx
         End Try
 
         Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
@@ -324,11 +324,11 @@ Friend Class AU2x8606
             Throw
 
         Catch e As Exception
-            Dim pprExcp As WindowsApplicationException = New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType().ToString(), e)
-            pprExcp.ErrorNumber = enuExceptionNumber.AU2x8606_test_error
-            Trace.TraceError("Error : " & pprExcp.ToString())
+            Dim newEx As WindowsApplicationException = New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType().ToString(), e)
+            newEx.ErrorNumber = enuExceptionNumber.AU2x8606_test_error
+            Trace.TraceError("Error : " & newEx.ToString())
             Tracehelp.FinTrace(Me.GetType().ToString(), "Test")
-            Throw pprExcp
+            Throw newEx
         End Try
 
         Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
@@ -392,11 +392,11 @@ Friend Class AU2x8606
             Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
             Throw
         Catch e As Exception
-            Dim pprExcp As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType().ToString(), e)
-            pprExcp.ErrorNumber = enuExceptionNumber.AU2x8606_testcomplete_error
-            Trace.TraceError("Error : " + pprExcp.ToString())
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType().ToString(), e)
+            newEx.ErrorNumber = enuExceptionNumber.AU2x8606_testcomplete_error
+            Trace.TraceError("Error : " + newEx.ToString())
             Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
-            Throw pprExcp
+            Throw newEx
         Finally
             ' Runs on every exit, early returns included, so no later phase sees the
             ' presentation reference from this run.
@@ -441,9 +441,9 @@ Friend Class AU2x8606
             Throw
 
         Catch e As Exception
-            Dim pprExcp As New WindowsApplicationException("Une erreur est survenue durant la phase du GetPropertyContentState de la classe : " & Me.GetType().ToString(), e)
-            pprExcp.ErrorNumber = enuExceptionNumber.AU2x8606_getpropertycontentstate_error
-            Trace.TraceError("Error : " + pprExcp.ToString())
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du GetPropertyContentState de la classe : " & Me.GetType().ToString(), e)
+            newEx.ErrorNumber = enuExceptionNumber.AU2x8606_getpropertycontentstate_error
+            Trace.TraceError("Error : " + newEx.ToString())
             Tracehelp.FinTrace(Me.GetType().ToString(), "GetPropertyContentState", """")
             ' Errors are logged and swallowed here, not rethrown; the caller receives
             ' String.Empty and scores it as a wrong answer.

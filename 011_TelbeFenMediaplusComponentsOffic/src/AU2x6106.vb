@@ -90,12 +90,12 @@ Friend Class AU2x6106
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Throw
             Catch ex As Exception
-                Dim weae As WindowsApplicationException = New WindowsApplicationException( _
+                Dim wae As WindowsApplicationException = New WindowsApplicationException( _
                     "Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType().ToString(), ex)
-                weae.ErrorNumber = enuExceptionNumber.AU2x6106_PreInit_Error
-                Trace.TraceError("Error : " & weae.ToString())
+                wae.ErrorNumber = enuExceptionNumber.AU2x6106_PreInit_Error
+                Trace.TraceError("Error : " & wae.ToString())
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
-                Throw (weae)
+                Throw (wae)
             End Try
 
             Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
@@ -151,16 +151,16 @@ Friend Class AU2x6106
 
                 'FinalTasks : permet d'execuer certaines commandes propre a l'aplication et ce juste avant la phase test
                 My.Component.Init.FinalTasks(Me.Resources, Me.Paths, Me.userParameters)
-            Catch weae As WindowsApplicationException
+            Catch wae As WindowsApplicationException
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Init")
                 Throw
             Catch ex As Exception
-                Dim weae As WindowsApplicationException = New WindowsApplicationException( _
+                Dim wae As WindowsApplicationException = New WindowsApplicationException( _
                     "Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString(), ex)
-                weae.ErrorNumber = enuExceptionNumber.AU2x6106_Init_Error
-                Trace.TraceError("Error : " & weae.ToString())
+                wae.ErrorNumber = enuExceptionNumber.AU2x6106_Init_Error
+                Trace.TraceError("Error : " & wae.ToString())
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Init")
-                Throw (weae)
+                Throw (wae)
             Finally
                 ' Cleared on every exit, including the early return and both exception paths.
                 fichiersAuCopier = Nothing
@@ -195,16 +195,16 @@ Friend Class AU2x6106
                     Tracehelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                     Return rs
                 End If
-            Catch weae As WindowsApplicationException
+            Catch wae As WindowsApplicationException
                 Tracehelp.FinTrace(Me.GetType().ToString(), "InitComplete")
                 Throw
             Catch ex As Exception
-                Dim weae As WindowsApplicationException = New WindowsApplicationException( _
+                Dim wae As WindowsApplicationException = New WindowsApplicationException( _
                     "Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString(), ex)
-                weae.ErrorNumber = enuExceptionNumber.AU2x6106_InitComplete_Error
-                Trace.TraceError("Error : " & weae.ToString())
+                wae.ErrorNumber = enuExceptionNumber.AU2x6106_InitComplete_Error
+                Trace.TraceError("Error : " & wae.ToString())
                 Tracehelp.FinTrace(Me.GetType().ToString(), "InitComplete")
-                Throw (weae)
+                Throw (wae)
             End Try
 
             Tracehelp.FinTrace(Me.GetType().ToString(), "InitComplete")
@@ -262,16 +262,16 @@ Friend Class AU2x6106
                     Return rs
                 End If
 
-            Catch weae As WindowsApplicationException
+            Catch wae As WindowsApplicationException
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Throw
             Catch ex As Exception
-                Dim weae As WindowsApplicationException = New WindowsApplicationException( _
+                Dim wae As WindowsApplicationException = New WindowsApplicationException( _
                     "Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType().ToString(), ex)
-                weae.ErrorNumber = enuExceptionNumber.AU2x6106_PreTest_Error
-                Trace.TraceError("Error : " & weae.ToString())
+                wae.ErrorNumber = enuExceptionNumber.AU2x6106_PreTest_Error
+                Trace.TraceError("Error : " & wae.ToString())
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
-                Throw (weae)
+                Throw (wae)
             End Try
 
             Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
@@ -331,16 +331,16 @@ Friend Class AU2x6106
                 result.Score = 100
                 result.Message = Me.Resources.HtmlWellDone
 
-            Catch weae As WindowsApplicationException
+            Catch wae As WindowsApplicationException
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Test")
                 Throw
             Catch ex As Exception
-                Dim weae As WindowsApplicationException = New WindowsApplicationException( _
+                Dim wae As WindowsApplicationException = New WindowsApplicationException( _
                     "Une erreur est survenue durant la phase du test de la classe : " & Me.GetType().ToString(), ex)
-                weae.ErrorNumber = enuExceptionNumber.AU2x6106_Test_Error
-                Trace.TraceError("Error : " & weae.ToString())
+                wae.ErrorNumber = enuExceptionNumber.AU2x6106_Test_Error
+                Trace.TraceError("Error : " & wae.ToString())
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Test")
-                Throw (weae)
+                Throw (wae)
             Finally
                 MonTag = Nothing
             End Try
@@ -417,16 +417,16 @@ Friend Class AU2x6106
                     Return rs
                 End If
 
-            Catch weae As WindowsApplicationException
+            Catch wae As WindowsApplicationException
                 Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
                 Throw
             Catch ex As Exception
-                Dim weae As WindowsApplicationException = New WindowsApplicationException( _
+                Dim wae As WindowsApplicationException = New WindowsApplicationException( _
                     "Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType().ToString(), ex)
-                weae.ErrorNumber = enuExceptionNumber.AU2x6106_TestComplete_Error
-                Trace.TraceError("Error : " & weae.ToString())
+                wae.ErrorNumber = enuExceptionNumber.AU2x6106_TestComplete_Error
+                Trace.TraceError("Error : " & wae.ToString())
                 Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
-                Throw (weae)
+                Throw (wae)
             Finally
                 ' Runs on every exit, whether by return or by throw, so no later phase can reach
                 ' the closed presentation through this field.

@@ -86,19 +86,19 @@ Friend Class AU2x6118
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return oResult
             End If
-        Catch eAe As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             ' A WindowsApplicationException passes through unchanged, keeping its own
             ' ErrorNumber. Any other exception is wrapped with this phase's number and logged
             ' before being thrown.
             Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
             Throw
         Catch ex As Exception
-            Dim eAe As WindowsApplicationException = _
+            Dim wae As WindowsApplicationException = _
                 New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
-            eAe.ErrorNumber = CInt(enuExceptionNumber.AU2x6118_PreInit_Error)
-            Trace.TraceError("Error : " & eAe.ToString)
+            wae.ErrorNumber = CInt(enuExceptionNumber.AU2x6118_PreInit_Error)
+            Trace.TraceError("Error : " & wae.ToString)
             Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
-            Throw eAe
+            Throw wae
         End Try
         Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
         ' Reaching the end hands the final state to the base implementation rather than
@@ -147,16 +147,16 @@ Friend Class AU2x6118
             My.Component.Init.SaveParamPresentation(userParameters)
             ' Réglages communs, insertion en fin d'unité
             My.Component.Init.FinalTasks(Me.Resources, Paths, userParameters)
-        Catch eAe As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             Tracehelp.FinTrace(Me.GetType.ToString, "Init")
             Throw
         Catch ex As Exception
-            Dim eAe As WindowsApplicationException = _
+            Dim wae As WindowsApplicationException = _
                 New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            eAe.ErrorNumber = CInt(enuExceptionNumber.AU2x6118_Init_Error)
-            Trace.TraceError("Error : " & eAe.ToString)
+            wae.ErrorNumber = CInt(enuExceptionNumber.AU2x6118_Init_Error)
+            Trace.TraceError("Error : " & wae.ToString)
             Tracehelp.FinTrace(Me.GetType.ToString, "Init")
-            Throw eAe
+            Throw wae
         Finally
             ' Finally clears both locals on every exit, including the early return and thrown
             ' errors.
@@ -190,16 +190,16 @@ Friend Class AU2x6118
                 Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return rResult
             End If
-        Catch eAe As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
             Throw
         Catch ex As Exception
-            Dim eAe As WindowsApplicationException = _
+            Dim wae As WindowsApplicationException = _
                 New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            eAe.ErrorNumber = CInt(enuExceptionNumber.AU2x6118_InitComplete_Error)
-            Trace.TraceError("Error : " & eAe.ToString)
+            wae.ErrorNumber = CInt(enuExceptionNumber.AU2x6118_InitComplete_Error)
+            Trace.TraceError("Error : " & wae.ToString)
             Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
-            Throw eAe
+            Throw wae
         End Try
         Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
         Return MyBase.InitComplete
@@ -252,16 +252,16 @@ Friend Class AU2x6118
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oReadyState
             End If
-        Catch eAe As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw
         Catch ex As Exception
-            Dim eAe As WindowsApplicationException = _
+            Dim wae As WindowsApplicationException = _
                 New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
-            eAe.ErrorNumber = CInt(enuExceptionNumber.AU2x6118_PreTest_Error)
-            Trace.TraceError("Error : " & eAe.ToString)
+            wae.ErrorNumber = CInt(enuExceptionNumber.AU2x6118_PreTest_Error)
+            Trace.TraceError("Error : " & wae.ToString)
             Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
-            Throw eAe
+            Throw wae
         End Try
         Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return MyBase.PreTest
@@ -294,16 +294,16 @@ Friend Class AU2x6118
                 result.Score = 100
                 result.Message = Me.Resources.HtmlWellDone
             End If
-        Catch eAe As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             Tracehelp.FinTrace(Me.GetType.ToString, "Test")
             Throw
         Catch ex As Exception
-            Dim eAe As WindowsApplicationException = _
+            Dim wae As WindowsApplicationException = _
                 New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
-            eAe.ErrorNumber = CInt(enuExceptionNumber.AU2x6118_Test_Error)
-            Trace.TraceError("Error : " & eAe.ToString)
+            wae.ErrorNumber = CInt(enuExceptionNumber.AU2x6118_Test_Error)
+            Trace.TraceError("Error : " & wae.ToString)
             Tracehelp.FinTrace(Me.GetType.ToString, "Test")
-            Throw eAe
+            Throw wae
         End Try
         Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
         ' Both outcomes end as Ready, and unlike the other phases Test does not hand over to
@@ -366,16 +366,16 @@ Friend Class AU2x6118
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return oResult
             End If
-        Catch eAe As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw
         Catch ex As Exception
-            Dim eAe As WindowsApplicationException = _
+            Dim wae As WindowsApplicationException = _
                 New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
-            eAe.ErrorNumber = CInt(enuExceptionNumber.AU2x6118_TestComplete_Error)
-            Trace.TraceError("Error : " & eAe.ToString)
+            wae.ErrorNumber = CInt(enuExceptionNumber.AU2x6118_TestComplete_Error)
+            Trace.TraceError("Error : " & wae.ToString)
             Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
-            Throw eAe
+            Throw wae
         Finally
             ' Ajout de pointeur, afin être sur de libérer certaines mémoires
             presentation = Nothing

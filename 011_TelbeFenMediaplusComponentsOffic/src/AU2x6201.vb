@@ -95,7 +95,7 @@ Friend Class AU2x6201
                 Return StateResult
             End If
 
-        Catch legerException As TelbeFen.Common.Exceptions.WindowsApplicationException
+        Catch wae As TelbeFen.Common.Exceptions.WindowsApplicationException
 
             Tracehelp.FinTrace(Me.GetType().ToString(), "PreInit")
             ' An exception already of this type passes through unchanged. Anything else is
@@ -167,7 +167,7 @@ Friend Class AU2x6201
 
             Init2.FinalTasks(MyBase.Resources, Paths, Me.userParameters)
 
-        Catch legerException As TelbeFen.Common.Exceptions.WindowsApplicationException
+        Catch wae As TelbeFen.Common.Exceptions.WindowsApplicationException
 
             Tracehelp.FinTrace(Me.GetType().ToString(), "Init")
             Throw
@@ -243,7 +243,7 @@ Friend Class AU2x6201
                 Return StateResult
             End If
 
-        Catch legerException As TelbeFen.Common.Exceptions.WindowsApplicationException
+        Catch wae As TelbeFen.Common.Exceptions.WindowsApplicationException
 
             Tracehelp.FinTrace(Me.GetType().ToString(), "InitComplete")
             Throw
@@ -380,7 +380,7 @@ Friend Class AU2x6201
                 Return stateResult
             End If
 
-        Catch legerException As TelbeFen.Common.Exceptions.WindowsApplicationException
+        Catch wae As TelbeFen.Common.Exceptions.WindowsApplicationException
 
             Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
             Throw
@@ -527,7 +527,7 @@ Friend Class AU2x6201
             result.Score = 100
             result.Message = MyBase.Resources.HtmlWellDone
 
-        Catch legerException As TelbeFen.Common.Exceptions.WindowsApplicationException
+        Catch wae As TelbeFen.Common.Exceptions.WindowsApplicationException
 
             Tracehelp.FinTrace(Me.GetType().ToString(), "Test")
             Throw
@@ -609,7 +609,7 @@ Friend Class AU2x6201
                 Return StateResult
             End If
 
-        Catch legerException As TelbeFen.Common.Exceptions.WindowsApplicationException
+        Catch wae As TelbeFen.Common.Exceptions.WindowsApplicationException
 
             Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
             Throw
@@ -675,7 +675,7 @@ Friend Class AU2x6201
             Tracehelp.FinTrace(Me.GetType().ToString(), "JustWordUnderline", "True")
             Return True
 
-        Catch legerException As TelbeFen.Common.Exceptions.WindowsApplicationException
+        Catch wae As TelbeFen.Common.Exceptions.WindowsApplicationException
 
             Tracehelp.FinTrace(Me.GetType().ToString(), "JustWordUnderline")
             Throw
@@ -732,7 +732,7 @@ Friend Class AU2x6201
 
             Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok, ContentMessage)
 
-        Catch legerException As TelbeFen.Common.Exceptions.WindowsApplicationException
+        Catch wae As TelbeFen.Common.Exceptions.WindowsApplicationException
 
             Tracehelp.FinTrace(Me.GetType().ToString(), "CheckLayout")
             Throw

@@ -117,16 +117,16 @@ Class AU2x6210
                 Return readyStateResult
             End If
 
-        Catch weex As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
             Throw
         Catch ex As Exception
-            Dim weex As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " _
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " _
             & Me.GetType.ToString, ex)
-            weex.ErrorNumber = enuExceptionNumber.AU2x6210_PreInit_Error
-            Trace.TraceError("Error : " & weex.ToString)
+            wae.ErrorNumber = enuExceptionNumber.AU2x6210_PreInit_Error
+            Trace.TraceError("Error : " & wae.ToString)
             tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
-            Throw weex
+            Throw wae
         End Try
 
         tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
@@ -173,16 +173,16 @@ Class AU2x6210
             My.Component.Init.SaveParamPresentation(userParameters)
             My.Component.Init.FinalTasks(resources, Paths, userParameters)
 
-        Catch weex As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             tracehelp.FinTrace(Me.GetType.ToString, "Init")
             Throw
         Catch ex As Exception
-            Dim weex As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " _
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " _
             & Me.GetType.ToString, ex)
-            weex.ErrorNumber = enuExceptionNumber.AU2x6210_Init_Error
-            Trace.TraceError("Error : " & weex.ToString)
+            wae.ErrorNumber = enuExceptionNumber.AU2x6210_Init_Error
+            Trace.TraceError("Error : " & wae.ToString)
             tracehelp.FinTrace(Me.GetType.ToString, "Init")
-            Throw weex
+            Throw wae
         Finally
             folderInfos = Nothing
             fileInfosSource = Nothing
@@ -233,16 +233,16 @@ Class AU2x6210
                 Return readyStateResult
             End If
 
-        Catch weex As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
             Throw
         Catch ex As Exception
-            Dim weex As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " _
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " _
             & Me.GetType.ToString, ex)
-            weex.ErrorNumber = enuExceptionNumber.AU2x6210_InitComplete_Error
-            Trace.TraceError("Error : " & weex.ToString)
+            wae.ErrorNumber = enuExceptionNumber.AU2x6210_InitComplete_Error
+            Trace.TraceError("Error : " & wae.ToString)
             tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
-            Throw weex
+            Throw wae
         End Try
 
         tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
@@ -317,16 +317,16 @@ Class AU2x6210
                 Return readyStateResult
             End If
 
-        Catch weex As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw
         Catch ex As Exception
-            Dim weex As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " _
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " _
             & Me.GetType.ToString, ex)
-            weex.ErrorNumber = enuExceptionNumber.AU2x6210_PreTest_Error
-            Trace.TraceError("Error : " & weex.ToString)
+            wae.ErrorNumber = enuExceptionNumber.AU2x6210_PreTest_Error
+            Trace.TraceError("Error : " & wae.ToString)
             tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
-            Throw weex
+            Throw wae
         End Try
 
         tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
@@ -482,16 +482,16 @@ Class AU2x6210
             result.Score = 100
             result.Message = resources.HtmlWellDone
 
-        Catch weex As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             tracehelp.FinTrace(Me.GetType.ToString, "Test")
             Throw
         Catch ex As Exception
-            Dim weex As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " _
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " _
             & Me.GetType.ToString, ex)
-            weex.ErrorNumber = enuExceptionNumber.AU2x6210_Test_Error
-            Trace.TraceError("Error : " & weex.ToString)
+            wae.ErrorNumber = enuExceptionNumber.AU2x6210_Test_Error
+            Trace.TraceError("Error : " & wae.ToString)
             tracehelp.FinTrace(Me.GetType.ToString, "Test")
-            Throw weex
+            Throw wae
         Finally
             textFrame = Nothing
             shapeStateJALRALOR1 = Nothing
@@ -555,16 +555,16 @@ Class AU2x6210
                 Return readyStateResult
             End If
 
-        Catch weex As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw
         Catch ex As Exception
-            Dim weex As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " _
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " _
             & Me.GetType.ToString, ex)
-            weex.ErrorNumber = enuExceptionNumber.AU2x6210_TestComplete_Error
-            Trace.TraceError("Error : " & weex.ToString)
+            wae.ErrorNumber = enuExceptionNumber.AU2x6210_TestComplete_Error
+            Trace.TraceError("Error : " & wae.ToString)
             tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
-            Throw weex
+            Throw wae
         Finally
             ' Drops the COM references held by the fields whatever the outcome of this phase.
             presentation = Nothing
@@ -627,15 +627,15 @@ Class AU2x6210
             tracehelp.FinTrace(Me.GetType.ToString, "CheckLayout", "Ok")
             Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
-        Catch weex As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             tracehelp.FinTrace(Me.GetType.ToString, "CheckLayout")
             Throw
         Catch ex As System.Exception
-            Dim weex As New WindowsApplicationException("Une erreur est survenue durant la fonction CheckLayout", ex)
-            weex.ErrorNumber = enuExceptionNumber.AU2x6210_CheckLayout_Error
-            Trace.TraceError("Error : " & weex.ToString)
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la fonction CheckLayout", ex)
+            wae.ErrorNumber = enuExceptionNumber.AU2x6210_CheckLayout_Error
+            Trace.TraceError("Error : " & wae.ToString)
             tracehelp.FinTrace(Me.GetType.ToString, "CheckLayout")
-            Throw weex
+            Throw wae
         End Try
 
     End Function

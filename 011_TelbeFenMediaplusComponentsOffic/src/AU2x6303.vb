@@ -106,8 +106,8 @@ Friend Class AU2x6303
         Catch woEx As WindowsApplicationException
             Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
             Throw
-        Catch generatedExceptionName As Exception
-            Dim exBase As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, generatedExceptionName)
+        Catch ex As Exception
+            Dim exBase As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
             exBase.ErrorNumber = enuExceptionNumber.AU2x6303_PreInit_Error
             Trace.TraceError("Error : " & exBase.ToString)
             Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
@@ -166,11 +166,11 @@ Friend Class AU2x6303
             'Vérifications finales obligatoires
             My.Component.Init.FinalTasks(Resources, Paths, userParameters)
 
-        Catch exos As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             Tracehelp.FinTrace(Me.GetType.ToString, "Init")
             Throw
-        Catch gex As Exception
-            Dim exBase As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, gex)
+        Catch ex As Exception
+            Dim exBase As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
             exBase.ErrorNumber = enuExceptionNumber.AU2x6303_Init_Error
             Trace.TraceError("Error : " & exBase.ToString)
             Tracehelp.FinTrace(Me.GetType.ToString, "Init")
@@ -220,11 +220,11 @@ Friend Class AU2x6303
                 Return loError
             End If
 
-        Catch exos As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
             Throw
-        Catch gex As Exception
-            Dim exBase As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, gex)
+        Catch ex As Exception
+            Dim exBase As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
             exBase.ErrorNumber = enuExceptionNumber.AU2x6303_InitComplete_Error
             Trace.TraceError("Error : " & exBase.ToString)
             Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
@@ -295,8 +295,8 @@ Friend Class AU2x6303
         Catch woEx As WindowsApplicationException
             Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw
-        Catch generatedExceptionName As Exception
-            Dim exBase As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, generatedExceptionName)
+        Catch ex As Exception
+            Dim exBase As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
             exBase.ErrorNumber = enuExceptionNumber.AU2x6303_PreTest_Error
             Trace.TraceError("Error : " & exBase.ToString)
             Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
@@ -334,11 +334,11 @@ Friend Class AU2x6303
                 result.Score = 100
                 result.Message = Resources.HtmlWellDone()
             End If
-        Catch exos As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             Tracehelp.FinTrace(Me.GetType.ToString, "Test")
             Throw
-        Catch gex As Exception
-            Dim exBase As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, gex)
+        Catch ex As Exception
+            Dim exBase As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
             exBase.ErrorNumber = enuExceptionNumber.AU2x6303_Test_Error
             Trace.TraceError("Error : " & exBase.ToString)
             Tracehelp.FinTrace(Me.GetType.ToString, "Test")
@@ -428,11 +428,11 @@ Friend Class AU2x6303
                 Return loError
             End If
 
-        Catch exos As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw
-        Catch gex As Exception
-            Dim exBase As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, gex)
+        Catch ex As Exception
+            Dim exBase As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
             exBase.ErrorNumber = enuExceptionNumber.AU2x6303_TestComplete_Error
             Trace.TraceError("Error : " & exBase.ToString)
             Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")

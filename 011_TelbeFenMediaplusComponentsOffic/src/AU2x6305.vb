@@ -97,11 +97,11 @@ Friend Class AU2x6305
             Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
             Throw
         Catch ex As Exception
-            Dim re As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " + Me.GetType.ToString, ex)
-            re.ErrorNumber = enuExceptionNumber.AU2x6305_PreInit_Error
-            Trace.TraceError("Error : " + re.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " + Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU2x6305_PreInit_Error
+            Trace.TraceError("Error : " + newEx.ToString)
             Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
-            Throw re
+            Throw newEx
         End Try
         Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
         Return MyBase.PreInit()
@@ -149,11 +149,11 @@ Friend Class AU2x6305
             Tracehelp.FinTrace(Me.GetType.ToString, "Init")
             Throw
         Catch ex As Exception
-            Dim re As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " + Me.GetType.ToString, ex)
-            re.ErrorNumber = enuExceptionNumber.AU2x6305_Init_Error
-            Trace.TraceError("Error : " + re.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " + Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU2x6305_Init_Error
+            Trace.TraceError("Error : " + newEx.ToString)
             Tracehelp.FinTrace(Me.GetType.ToString, "Init")
-            Throw re
+            Throw newEx
         Finally
             liFolderInfos = Nothing
             liFileInfos = Nothing
@@ -192,11 +192,11 @@ Friend Class AU2x6305
             Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
             Throw
         Catch ex As Exception
-            Dim re As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " + Me.GetType.ToString, ex)
-            re.ErrorNumber = enuExceptionNumber.AU2x6305_InitComplete_Error
-            Trace.TraceError("Error : " + re.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " + Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU2x6305_InitComplete_Error
+            Trace.TraceError("Error : " + newEx.ToString)
             Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
-            Throw re
+            Throw newEx
         Finally
             commonTools = Nothing
         End Try
@@ -280,11 +280,11 @@ Friend Class AU2x6305
             Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw
         Catch ex As Exception
-            Dim re As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " + Me.GetType.ToString, ex)
-            re.ErrorNumber = enuExceptionNumber.AU2x6305_PreTest_Error
-            Trace.TraceError("Error : " + re.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " + Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU2x6305_PreTest_Error
+            Trace.TraceError("Error : " + newEx.ToString)
             Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
-            Throw re
+            Throw newEx
         End Try
         Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return MyBase.PreTest()
@@ -318,11 +318,11 @@ Friend Class AU2x6305
             Throw
         Catch ex As Exception
             ' If unknow exception : Send exception
-            Dim re As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " + Me.GetType.ToString, ex)
-            re.ErrorNumber = enuExceptionNumber.AU2x6305_Test_Error
-            Trace.TraceError("Error : " + re.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " + Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU2x6305_Test_Error
+            Trace.TraceError("Error : " + newEx.ToString)
             Tracehelp.FinTrace(Me.GetType.ToString, "Test")
-            Throw re
+            Throw newEx
         End Try
         Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
         Return New ReadyState(ReadyState.EnuReadyState.Ok)
@@ -386,11 +386,11 @@ Friend Class AU2x6305
             Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw
         Catch ex As Exception
-            Dim re As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " + Me.GetType.ToString(), ex)
-            re.ErrorNumber = enuExceptionNumber.AU2x6305_TestComplete_Error
-            Trace.TraceError("Error : " + re.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " + Me.GetType.ToString(), ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU2x6305_TestComplete_Error
+            Trace.TraceError("Error : " + newEx.ToString)
             Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
-            Throw re
+            Throw newEx
         Finally
             ' Runs on success, early return and exception, so the instance keeps no COM references
             ' after this phase.
@@ -434,11 +434,11 @@ Friend Class AU2x6305
             Throw
         Catch ex As Exception
             ' If unknow exception : Send exception
-            Dim re As New WindowsApplicationException("Une erreur est survenue durant la phase de vérification de la fonction IsFormDeleted", ex)
-            re.ErrorNumber = enuExceptionNumber.AU2x6305_IsFormDeleted305_Error
-            Trace.TraceError("Error : " + re.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de vérification de la fonction IsFormDeleted", ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU2x6305_IsFormDeleted305_Error
+            Trace.TraceError("Error : " + newEx.ToString)
             Tracehelp.FinTrace(Me.GetType.ToString, "IsFormDeleted305")
-            Throw re
+            Throw newEx
         End Try
     End Function
 #End Region

@@ -89,10 +89,10 @@ Friend Class AU2x6411
             Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
             Throw
         Catch ex As Exception
-            Dim waee As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex) With {.ErrorNumber = enuExceptionNumber.AU2x6411_PreInit_Error}
-            Trace.TraceError("Error : " & waee.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex) With {.ErrorNumber = enuExceptionNumber.AU2x6411_PreInit_Error}
+            Trace.TraceError("Error : " & newEx.ToString)
             Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
-            Throw waee
+            Throw newEx
         End Try
         Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
         Return MyBase.PreInit()
@@ -138,10 +138,10 @@ Friend Class AU2x6411
             Tracehelp.FinTrace(Me.GetType.ToString, "Init")
             Throw
         Catch ex As Exception
-            Dim waee As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex) With {.ErrorNumber = enuExceptionNumber.AU2x6411_Init_Error}
-            Trace.TraceError("Error : " & waee.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex) With {.ErrorNumber = enuExceptionNumber.AU2x6411_Init_Error}
+            Trace.TraceError("Error : " & newEx.ToString)
             Tracehelp.FinTrace(Me.GetType.ToString, "Init")
-            Throw waee
+            Throw newEx
         Finally
             folders = Nothing
             Files = Nothing
@@ -175,10 +175,10 @@ Friend Class AU2x6411
             Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
             Throw
         Catch ex As Exception
-            Dim waee As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex) With {.ErrorNumber = enuExceptionNumber.AU2x6411_InitComplete_Error}
-            Trace.TraceError("Error : " & waee.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex) With {.ErrorNumber = enuExceptionNumber.AU2x6411_InitComplete_Error}
+            Trace.TraceError("Error : " & newEx.ToString)
             Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
-            Throw waee
+            Throw newEx
         End Try
         Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
         Return MyBase.InitComplete()
@@ -237,10 +237,10 @@ Friend Class AU2x6411
             Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw
         Catch ex As Exception
-            Dim waee As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex) With {.ErrorNumber = enuExceptionNumber.AU2x6411_PreTest_Error}
-            Trace.TraceError("Error : " & waee.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex) With {.ErrorNumber = enuExceptionNumber.AU2x6411_PreTest_Error}
+            Trace.TraceError("Error : " & newEx.ToString)
             Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
-            Throw waee
+            Throw newEx
         End Try
         Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return MyBase.PreTest()
@@ -327,10 +327,10 @@ Friend Class AU2x6411
             Tracehelp.FinTrace(Me.GetType.ToString, "Test")
             Throw
         Catch ex As Exception
-            Dim waee As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex) With {.ErrorNumber = enuExceptionNumber.AU2x6411_Test_Error}
-            Trace.TraceError("Error : " & waee.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex) With {.ErrorNumber = enuExceptionNumber.AU2x6411_Test_Error}
+            Trace.TraceError("Error : " & newEx.ToString)
             Tracehelp.FinTrace(Me.GetType.ToString, "Test")
-            Throw waee
+            Throw newEx
         Finally
             common = Nothing
             tag = Nothing
@@ -400,10 +400,10 @@ Friend Class AU2x6411
             Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw
         Catch ex As Exception
-            Dim waee As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex) With {.ErrorNumber = enuExceptionNumber.AU2x6411_TestComplete_Error}
-            Trace.TraceError("Error : " & waee.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex) With {.ErrorNumber = enuExceptionNumber.AU2x6411_TestComplete_Error}
+            Trace.TraceError("Error : " & newEx.ToString)
             Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
-            Throw waee
+            Throw newEx
         Finally
             ' This runs on every exit path, including early returns, so a later phase cannot reuse
             ' this presentation.

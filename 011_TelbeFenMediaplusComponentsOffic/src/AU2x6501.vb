@@ -536,7 +536,7 @@ Friend Class AU2x6501
 			Tracehelp.FinTrace(Me.GetType().ToString(), "CheckMask", "OK")
 			Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok, oMsgbx)
 
-		Catch Quetelexeption As WindowsApplicationException
+		Catch wae As WindowsApplicationException
 			Tracehelp.FinTrace(Me.GetType().ToString(), "CheckMask")
 			Throw
 

@@ -92,12 +92,12 @@ Friend Class AU2x6512
         Catch ex As Exception
             ' Any other exception is wrapped with this phase's error number and traced before
             ' it is thrown.
-            Dim pe As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
-            pe.ErrorNumber = enuExceptionNumber.AU2x6512_PreInit_Error
-            Trace.TraceError("Error : " & pe.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU2x6512_PreInit_Error
+            Trace.TraceError("Error : " & newEx.ToString)
 
             Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
-            Throw pe
+            Throw newEx
         End Try
 
         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
@@ -186,12 +186,12 @@ Friend Class AU2x6512
             Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Init")
             Throw
         Catch ex As Exception
-            Dim pe As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            pe.ErrorNumber = enuExceptionNumber.AU2x6512_Init_Error
-            Trace.TraceError("Error : " & pe.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU2x6512_Init_Error
+            Trace.TraceError("Error : " & newEx.ToString)
 
             Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Init")
-            Throw pe
+            Throw newEx
         Finally
             pioFolderInfos = Nothing
             tplFolder = Nothing
@@ -235,12 +235,12 @@ Friend Class AU2x6512
             Tools.Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
             Throw
         Catch ex As Exception
-            Dim pe As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            pe.ErrorNumber = enuExceptionNumber.AU2x6512_InitComplete_Error
-            Trace.TraceError("Error : " & pe.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU2x6512_InitComplete_Error
+            Trace.TraceError("Error : " & newEx.ToString)
 
             Tools.Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
-            Throw pe
+            Throw newEx
         End Try
 
         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
@@ -322,12 +322,12 @@ Friend Class AU2x6512
             Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw
         Catch ex As Exception
-            Dim pe As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
-            pe.ErrorNumber = enuExceptionNumber.AU2x6512_PreTest_Error
-            Trace.TraceError("Error : " & pe.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU2x6512_PreTest_Error
+            Trace.TraceError("Error : " & newEx.ToString)
 
             Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
-            Throw pe
+            Throw newEx
         End Try
 
         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
@@ -397,12 +397,12 @@ Friend Class AU2x6512
             Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test")
             Throw
         Catch ex As Exception
-            Dim pe As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
-            pe.ErrorNumber = enuExceptionNumber.AU2x6512_Test_Error
-            Trace.TraceError("Error : " & pe.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU2x6512_Test_Error
+            Trace.TraceError("Error : " & newEx.ToString)
 
             Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test")
-            Throw pe
+            Throw newEx
         End Try
 
         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
@@ -478,12 +478,12 @@ Friend Class AU2x6512
             Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw
         Catch ex As Exception
-            Dim pe As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
-            pe.ErrorNumber = enuExceptionNumber.AU2x6512_TestComplete_Error
-            Trace.TraceError("Error : " & pe.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU2x6512_TestComplete_Error
+            Trace.TraceError("Error : " & newEx.ToString)
 
             Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
-            Throw pe
+            Throw newEx
         Finally
             ' This runs on every exit, including early returns and exceptions. Any later phase
             ' that reads the presentation would find it empty.

@@ -98,7 +98,7 @@ Friend Class AU2x6611
                 Return currentState
             End If
 
-        Catch ex1waex As Common.Exceptions.WindowsApplicationException
+        Catch wae As Common.Exceptions.WindowsApplicationException
             Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
             ' Throw with no argument rethrows the same exception with its own stack and error
             ' number. Only other exceptions are wrapped below with this phase's number, and
@@ -177,7 +177,7 @@ Friend Class AU2x6611
             'Tâches finales de la phase d'initialisation
             My.Component.Init.FinalTasks(Resources, Paths, userParameters)
 
-        Catch ex1waex As Common.Exceptions.WindowsApplicationException
+        Catch wae As Common.Exceptions.WindowsApplicationException
             Tracehelp.FinTrace(Me.GetType.ToString, "Init")
             Throw
         Catch ex As Exception
@@ -229,7 +229,7 @@ Friend Class AU2x6611
                 Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return currentState
             End If
-        Catch ex1waex As Common.Exceptions.WindowsApplicationException
+        Catch wae As Common.Exceptions.WindowsApplicationException
             Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
             Throw
         Catch ex As Exception
@@ -297,7 +297,7 @@ Friend Class AU2x6611
                 Return currentState
             End If
 
-        Catch ex1waex As Common.Exceptions.WindowsApplicationException
+        Catch wae As Common.Exceptions.WindowsApplicationException
             Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw
         Catch ex As Exception
@@ -343,7 +343,7 @@ Friend Class AU2x6611
             result.Score = 100
             result.Message = Resources.HtmlWellDone
 
-        Catch ex1waex As Common.Exceptions.WindowsApplicationException
+        Catch wae As Common.Exceptions.WindowsApplicationException
             Tracehelp.FinTrace(Me.GetType.ToString, "Test")
             Throw
         Catch ex As Exception
@@ -434,7 +434,7 @@ Friend Class AU2x6611
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return currentState
             End If
-        Catch ex1waex As Common.Exceptions.WindowsApplicationException
+        Catch wae As Common.Exceptions.WindowsApplicationException
             Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw
         Catch ex As Exception

@@ -76,11 +76,11 @@ Friend Class AU2x688008 : Inherits AssignedUnitModel
             Throw
         Catch ex As Exception
 
-            Dim exm As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
-            exm.ErrorNumber = enuexceptionnumber.AU2x688008_PreInit_Error
-            Trace.TraceError("Error : " & exm.ToString())
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuexceptionnumber.AU2x688008_PreInit_Error
+            Trace.TraceError("Error : " & newEx.ToString())
             Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
-            Throw exm
+            Throw newEx
         End Try
         Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
         Return MyBase.PreInit()
@@ -98,11 +98,11 @@ Friend Class AU2x688008 : Inherits AssignedUnitModel
                 Tracehelp.FinTrace(Me.GetType.ToString, "Init")
                 Throw
             Catch ex As Exception
-                Dim exm As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-                exm.ErrorNumber = enuexceptionnumber.AU2x688008_Init_Error
-                Trace.TraceError("Error : " & exm.ToString())
+                Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+                newEx.ErrorNumber = enuexceptionnumber.AU2x688008_Init_Error
+                Trace.TraceError("Error : " & newEx.ToString())
                 Tracehelp.FinTrace(Me.GetType.ToString, "Init")
-                Throw exm
+                Throw newEx
             End Try
         Finally
             ptcTool = Nothing
@@ -120,11 +120,11 @@ Friend Class AU2x688008 : Inherits AssignedUnitModel
             Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
             Throw
         Catch ex As Exception
-            Dim exm As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            exm.ErrorNumber = enuexceptionnumber.AU2x688008_InitComplete_Error
-            Trace.TraceError("Error : " & exm.ToString())
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuexceptionnumber.AU2x688008_InitComplete_Error
+            Trace.TraceError("Error : " & newEx.ToString())
             Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
-            Throw exm
+            Throw newEx
         End Try
         Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
         Return MyBase.InitComplete
@@ -137,11 +137,11 @@ Friend Class AU2x688008 : Inherits AssignedUnitModel
             Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw
         Catch ex As Exception
-            Dim exm As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
-            exm.ErrorNumber = enuexceptionnumber.AU2x688008_PreTest_Error
-            Trace.TraceError("Error : " & exm.ToString())
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuexceptionnumber.AU2x688008_PreTest_Error
+            Trace.TraceError("Error : " & newEx.ToString())
             Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
-            Throw exm
+            Throw newEx
         End Try
         Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return MyBase.PreTest
@@ -165,11 +165,11 @@ Friend Class AU2x688008 : Inherits AssignedUnitModel
             Tracehelp.FinTrace(Me.GetType.ToString, "Test")
             Throw
         Catch ex As Exception
-            Dim exm As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
-            exm.ErrorNumber = enuexceptionnumber.AU2x688008_Test_Error
-            Trace.TraceError("Error : " & exm.ToString())
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuexceptionnumber.AU2x688008_Test_Error
+            Trace.TraceError("Error : " & newEx.ToString())
             Tracehelp.FinTrace(Me.GetType.ToString, "Test")
-            Throw exm
+            Throw newEx
         End Try
         Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
 
@@ -187,11 +187,11 @@ Friend Class AU2x688008 : Inherits AssignedUnitModel
             Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw
         Catch ex As Exception
-            Dim exm As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
-            exm.ErrorNumber = enuexceptionnumber.AU2x688008_TestComplete_Error
-            Trace.TraceError("Error : " & exm.ToString())
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuexceptionnumber.AU2x688008_TestComplete_Error
+            Trace.TraceError("Error : " & newEx.ToString())
             Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
-            Throw exm
+            Throw newEx
         End Try
         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete

@@ -91,11 +91,11 @@ Friend Class AU2x688011
             Throw
 
         Catch ex As System.Exception
-            Dim obj As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString(), ex)
-            obj.ErrorNumber = enuexceptionnumber.AU2x688011_PreInit_Error
-            Trace.TraceError("Error : " & obj.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString(), ex)
+            newEx.ErrorNumber = enuexceptionnumber.AU2x688011_PreInit_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             Call Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "PreInit")
-            Throw obj
+            Throw newEx
 
         End Try
         Call Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "PreInit")
@@ -117,11 +117,11 @@ Friend Class AU2x688011
                 Throw
 
             Catch ex As System.Exception
-                Dim obj As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString(), ex)
-                obj.ErrorNumber = enuexceptionnumber.AU2x688011_Init_Error
-                Trace.TraceError("Error : " & obj.ToString)
+                Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString(), ex)
+                newEx.ErrorNumber = enuexceptionnumber.AU2x688011_Init_Error
+                Trace.TraceError("Error : " & newEx.ToString)
                 Call Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "Init")
-                Throw obj
+                Throw newEx
 
             End Try
         Finally
@@ -147,11 +147,11 @@ Friend Class AU2x688011
             Throw
         Catch ex As System.Exception
 
-            Dim obj As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString(), ex)
-            obj.ErrorNumber = enuexceptionnumber.AU2x688011_InitComplete_Error
-            Trace.TraceError("Error : " & obj.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString(), ex)
+            newEx.ErrorNumber = enuexceptionnumber.AU2x688011_InitComplete_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             Call Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "InitComplete")
-            Throw obj
+            Throw newEx
 
         End Try
         Call Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "InitComplete")
@@ -171,11 +171,11 @@ Friend Class AU2x688011
             Throw
 
         Catch ex As System.Exception
-            Dim obj As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString(), ex)
-            obj.ErrorNumber = enuexceptionnumber.AU2x688011_PreTest_Error
-            Trace.TraceError("Error : " & obj.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString(), ex)
+            newEx.ErrorNumber = enuexceptionnumber.AU2x688011_PreTest_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             Call Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
-            Throw obj
+            Throw newEx
 
         End Try
         Call Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
@@ -203,11 +203,11 @@ Friend Class AU2x688011
             Call Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "Test")
             Throw
         Catch ex As System.Exception
-            Dim obj As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString(), ex)
-            obj.ErrorNumber = enuexceptionnumber.AU2x688011_Test_Error
-            Trace.TraceError("Error : " & obj.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString(), ex)
+            newEx.ErrorNumber = enuexceptionnumber.AU2x688011_Test_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             Call Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "Test")
-            Throw obj
+            Throw newEx
         End Try
         Call Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Ok")
         ' A completed test always reports Ready, whatever the score, and does not call the base
@@ -225,11 +225,11 @@ Friend Class AU2x688011
             Call Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
             Throw
         Catch ex As System.Exception
-            Dim obj As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString(), ex)
-            obj.ErrorNumber = enuexceptionnumber.AU2x688011_TestComplete_Error
-            Trace.TraceError("Error : " & obj.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString(), ex)
+            newEx.ErrorNumber = enuexceptionnumber.AU2x688011_TestComplete_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             Call Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
-            Throw obj
+            Throw newEx
         End Try
         Call Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
         Return MyBase.TestComplete

@@ -93,11 +93,11 @@ Friend Class AU2x699003
             Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
             Throw
         Catch ex As Exception
-            Dim weaex As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
-            weaex.ErrorNumber = enuExceptionNumber.AU2x699003_PreInit_Error
-            Trace.TraceError("Error : " & weaex.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU2x699003_PreInit_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
-            Throw weaex
+            Throw newEx
         End Try
 
         Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
@@ -133,11 +133,11 @@ Friend Class AU2x699003
                 Tracehelp.FinTrace(Me.GetType.ToString, "Init")
                 Throw
             Catch ex As Exception
-                Dim weaex As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-                weaex.ErrorNumber = enuExceptionNumber.AU2x699003_Init_Error
-                Trace.TraceError("Error : " & weaex.ToString)
+                Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+                newEx.ErrorNumber = enuExceptionNumber.AU2x699003_Init_Error
+                Trace.TraceError("Error : " & newEx.ToString)
                 Tracehelp.FinTrace(Me.GetType.ToString, "Init")
-                Throw weaex
+                Throw newEx
             End Try
         Finally
             ' This runs both on success and when an exception is rethrown. It only clears the
@@ -160,11 +160,11 @@ Friend Class AU2x699003
             Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
             Throw
         Catch ex As Exception
-            Dim weaex As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            weaex.ErrorNumber = enuExceptionNumber.AU2x699003_InitComplete_Error
-            Trace.TraceError("Error : " & weaex.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU2x699003_InitComplete_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
-            Throw weaex
+            Throw newEx
         End Try
 
         Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
@@ -180,11 +180,11 @@ Friend Class AU2x699003
             Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw
         Catch ex As Exception
-            Dim weaex As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
-            weaex.ErrorNumber = enuExceptionNumber.AU2x699003_PreTest_Error
-            Trace.TraceError("Error : " & weaex.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU2x699003_PreTest_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
-            Throw weaex
+            Throw newEx
         End Try
 
         Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
@@ -230,11 +230,11 @@ Friend Class AU2x699003
             Tracehelp.FinTrace(Me.GetType.ToString, "Test")
             Throw
         Catch ex As Exception
-            Dim weaex As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
-            weaex.ErrorNumber = enuExceptionNumber.AU2x699003_Test_Error
-            Trace.TraceError("Error : " & weaex.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU2x699003_Test_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             Tracehelp.FinTrace(Me.GetType.ToString, "Test")
-            Throw weaex
+            Throw newEx
         End Try
 
         Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
@@ -268,11 +268,11 @@ Friend Class AU2x699003
             Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw
         Catch ex As Exception
-            Dim weaex As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
-            weaex.ErrorNumber = enuExceptionNumber.AU2x699003_TestComplete_Error
-            Trace.TraceError("Error : " & weaex.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU2x699003_TestComplete_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
-            Throw weaex
+            Throw newEx
         End Try
 
         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")

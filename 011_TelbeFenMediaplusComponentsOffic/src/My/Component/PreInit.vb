@@ -95,11 +95,11 @@ Friend NotInheritable Class PreInit
             Tracehelp.FinTrace("PreInit", "IsApplicationStarted")
             Throw
         Catch ex As Exception
-            Dim bunEx As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue dans la fonction IsApplicationStarted du PreInit", ex)
-            bunEx.ErrorNumber = CInt(PreInit.enuExceptionNumber.PreInit_IsApplicationStarted_Error)
-            Trace.TraceError("Error : " & bunEx.ToString)
+            Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue dans la fonction IsApplicationStarted du PreInit", ex)
+            newEx.ErrorNumber = CInt(PreInit.enuExceptionNumber.PreInit_IsApplicationStarted_Error)
+            Trace.TraceError("Error : " & newEx.ToString)
             Tracehelp.FinTrace("PreInit", "IsApplicationStarted")
-            Throw bunEx
+            Throw newEx
         End Try
     End Function
 
@@ -144,11 +144,11 @@ Friend NotInheritable Class PreInit
             Tracehelp.FinTrace("PreInit", "CommonTasks")
             Throw
         Catch ex As Exception
-            Dim bunEx As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant l'appel de la méthode commune de préinitialisation d'une AU", ex)
-            bunEx.ErrorNumber = CInt(PreInit.enuExceptionNumber.PreInit_CommonTasks_Error)
-            Trace.TraceError("Error : " & bunEx.ToString)
+            Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant l'appel de la méthode commune de préinitialisation d'une AU", ex)
+            newEx.ErrorNumber = CInt(PreInit.enuExceptionNumber.PreInit_CommonTasks_Error)
+            Trace.TraceError("Error : " & newEx.ToString)
             Tracehelp.FinTrace("PreInit", "CommonTasks")
-            Throw bunEx
+            Throw newEx
         End Try
 
     End Sub
@@ -171,11 +171,11 @@ Friend NotInheritable Class PreInit
             Tracehelp.FinTrace("PreInit", "FinalTasks")
             Throw
         Catch ex As Exception
-            Dim bunEx As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant l'appel de la méthode commune de préinitialisation d'une AU", ex)
-            bunEx.ErrorNumber = CInt(PreInit.enuExceptionNumber.PreInit_FinalTasks_Error)
-            Trace.TraceError("Error : " & bunEx.ToString)
+            Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant l'appel de la méthode commune de préinitialisation d'une AU", ex)
+            newEx.ErrorNumber = CInt(PreInit.enuExceptionNumber.PreInit_FinalTasks_Error)
+            Trace.TraceError("Error : " & newEx.ToString)
             Tracehelp.FinTrace("PreInit", "FinalTasks")
-            Throw bunEx
+            Throw newEx
         End Try
     End Function
 
@@ -223,11 +223,11 @@ Friend NotInheritable Class PreInit
             Tracehelp.FinTrace("PreInit", "SaveParamApplication")
             Throw
         Catch ex As Exception
-            Dim bunEx As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant l'appel de la sauvegarde des paramètres utilisateur liés à l'application", ex)
-            bunEx.ErrorNumber = CInt(PreInit.enuExceptionNumber.PreInit_SaveParamApplication_Error)
-            Trace.TraceError("Error : " & bunEx.ToString)
+            Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant l'appel de la sauvegarde des paramètres utilisateur liés à l'application", ex)
+            newEx.ErrorNumber = CInt(PreInit.enuExceptionNumber.PreInit_SaveParamApplication_Error)
+            Trace.TraceError("Error : " & newEx.ToString)
             Tracehelp.FinTrace("PreInit", "SaveParamApplication")
-            Throw bunEx
+            Throw newEx
         End Try
     End Function
 
@@ -266,11 +266,11 @@ Friend NotInheritable Class PreInit
             Tracehelp.FinTrace("PreInit", "IsDialogBoxClosed")
             Throw
         Catch ex As Exception
-            Dim bunEx As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant l'appel de la méthode de vérification sur l'existence d'une imprimante", ex)
-            bunEx.ErrorNumber = CInt(PreInit.enuExceptionNumber.PreInit_IsDialogBoxClosed_Error)
-            Trace.TraceError("Error : " & bunEx.ToString)
+            Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant l'appel de la méthode de vérification sur l'existence d'une imprimante", ex)
+            newEx.ErrorNumber = CInt(PreInit.enuExceptionNumber.PreInit_IsDialogBoxClosed_Error)
+            Trace.TraceError("Error : " & newEx.ToString)
             Tracehelp.FinTrace("PreInit", "IsDialogBoxClosed")
-            Throw bunEx
+            Throw newEx
         End Try
     End Function
 
@@ -323,11 +323,11 @@ Friend NotInheritable Class PreInit
             Tracehelp.FinTrace("PreInit", "isApplicationInstalled")
             Throw
         Catch ex As Exception
-            Dim bunEx As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant l'appel de la méthode isApplicationInstalled de préinitialisation d'une AU", ex)
-            Trace.TraceError("Error : " & bunEx.ToString)
-            bunEx.ErrorNumber = CInt(PreInit.enuExceptionNumber.PreInit_isApplicationInstalled_Error)
+            Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant l'appel de la méthode isApplicationInstalled de préinitialisation d'une AU", ex)
+            Trace.TraceError("Error : " & newEx.ToString)
+            newEx.ErrorNumber = CInt(PreInit.enuExceptionNumber.PreInit_isApplicationInstalled_Error)
             Tracehelp.FinTrace("PreInit", "isApplicationInstalled")
-            Throw bunEx
+            Throw newEx
         End Try
     End Function
 
@@ -368,10 +368,10 @@ Friend NotInheritable Class PreInit
             Tracehelp.FinTrace("PreInit", "IsHtmlFileExist")
             Throw
         Catch ex As Exception
-            Dim bunEx As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la vérification de l'existence de l'application sur le poste", ex)
-            bunEx.ErrorNumber = CInt(PreInit.enuExceptionNumber.PreInit_IsHtmlFileExist_Error)
-            Tracehelp.FinTrace("PreInit", "IsHtmlFileExist", "Error : " & bunEx.ToString)
-            Throw bunEx
+            Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la vérification de l'existence de l'application sur le poste", ex)
+            newEx.ErrorNumber = CInt(PreInit.enuExceptionNumber.PreInit_IsHtmlFileExist_Error)
+            Tracehelp.FinTrace("PreInit", "IsHtmlFileExist", "Error : " & newEx.ToString)
+            Throw newEx
         End Try
     End Function
 

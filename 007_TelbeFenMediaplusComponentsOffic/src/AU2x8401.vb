@@ -265,7 +265,7 @@ Friend Class AU2x8401
 
     Public Overrides Function Test(ByRef result As AssignedUnit.Result) As AssignedUnit.ReadyState
         Dim objCommon = New Tools.Common
-        Dim gray As List(Of Tools.Common.GraphResult) = Nothing
+        Dim graphs As List(Of Tools.Common.GraphResult) = Nothing
         Dim isValid As Boolean = False
         Tracehelp.DebutTrace(Me.GetType.ToString(), "Test")
         ' result is replaced before the Try, so the caller always gets a fresh Result, even when
@@ -274,19 +274,19 @@ Friend Class AU2x8401
         Try
             ' Only slide 4 is examined, so charts added on other slides do not count toward the
             ' score.
-            gray = objCommon.GetGraphCount(currentPresentation, 4)
+            graphs = objCommon.GetGraphCount(currentPresentation, 4)
             ' Scoring works like this. No chart on slide 4 gives Html_Response_SRF, and more than
             ' one gives Html_Response_B. Exactly one chart that carries a tag from InitComplete
             ' also gives Html_Response_SRF. Exactly one untagged chart scores 100. A wrong answer
             ' shows up only in Score and Message; the returned state is still Ok.
-            If gray.Count = 0 Then
+            If graphs.Count = 0 Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_SRF")
                 Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_SRF")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
-            If gray.Count > 1 Then
+            If graphs.Count > 1 Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B")
                 Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_B")
@@ -295,7 +295,7 @@ Friend Class AU2x8401
 
             ' Only one entry can reach this point, so the loop just checks whether that single
             ' chart is untagged, which makes it new.
-            For Each g In gray
+            For Each g In graphs
                 If Not (g.IsTag) Then
                     isValid = True
                     Exit For
@@ -321,7 +321,7 @@ Friend Class AU2x8401
             Throw newEx
         Finally
             objCommon = Nothing
-            gray = Nothing
+            graphs = Nothing
         End Try
         Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Ok")
         Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)

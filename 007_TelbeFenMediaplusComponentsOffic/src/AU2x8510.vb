@@ -199,7 +199,7 @@ Friend Class AU2x8510
         Dim objectTag As New Tag
         Tracehelp.DebutTrace(Me.GetType.ToString, "InitComplete")
         Try
-            Dim obliReturn As AssignedUnit.ReadyState
+            Dim steReturnEvent As AssignedUnit.ReadyState
 
             '-	On place les tags dans le fichier de travail
             My.Component.InitComplete.CommonTasks(Me.presentation)
@@ -214,10 +214,10 @@ Friend Class AU2x8510
             My.Component.ApplicationManager.Application.CommandBars.ExecuteMso("FileSave")
 
             '-	On libère les objets
-            obliReturn = My.Component.InitComplete.FinalTasks(Me.Resources, Me.Paths)
-            If obliReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+            steReturnEvent = My.Component.InitComplete.FinalTasks(Me.Resources, Me.Paths)
+            If steReturnEvent.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "InitComplete")
-                Return obliReturn
+                Return steReturnEvent
             End If
 
         Catch jalralorEx As TelbeFen.Common.Exceptions.WindowsApplicationException

@@ -110,7 +110,7 @@ Friend Class AU2x6413
 
         Tools.Tracehelp.DebutTrace(Me.GetType.ToString, "Init")
 
-        Dim ppti As TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileInfos = Nothing
+        Dim fileInfos As TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileInfos = Nothing
         Dim folderInfos As TelbeFen.Mediaplus.Client.Plugin.Base.Component.FolderInfos = Nothing
 
         Try
@@ -127,9 +127,9 @@ Friend Class AU2x6413
             folderInfos.DestinationFolder = Paths(Resources)
 
 
-            ppti = New TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
+            fileInfos = New TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
 
-            folderInfos.FileInfosList.Add(ppti)
+            folderInfos.FileInfosList.Add(fileInfos)
             TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileSystem.FileCopy(folderInfos, False)
 
             'activer l'application
@@ -161,7 +161,7 @@ Friend Class AU2x6413
             Throw jalralorEx
         Finally
             folderInfos = Nothing
-            ppti = Nothing
+            fileInfos = Nothing
         End Try
 
         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Init")

@@ -59,7 +59,7 @@ Friend Class AU2x688004
     ''' <history>
     ''' </history>
     Public Overrides Function PreInit() As AssignedUnit.ReadyState
-        Dim Commonment As New Tools.Common()
+        Dim loCommon As New Tools.Common()
         Dim emplacementfichier As String
         Dim result As AssignedUnit.ReadyState
 
@@ -68,7 +68,7 @@ Friend Class AU2x688004
 
             ' This URL must match the one Init passes to SetContentPath. Change both together,
             ' or the file that was checked is not the one that gets displayed.
-            emplacementfichier = Commonment.CombineUrl(Paths.BaseAnimatedAusUri, _
+            emplacementfichier = loCommon.CombineUrl(Paths.BaseAnimatedAusUri, _
                 Resources.GetStringValue("Var_AnimComp_Reference"), Resources.GetStringValue("HtmlContainer_FileName"))
 
             result = My.Component.PreInit.IsHtmlFileExist(emplacementfichier, Resources)
@@ -109,13 +109,13 @@ Friend Class AU2x688004
     ''' <history>
     ''' </history>
     Public Overrides Function Init() As AssignedUnit.ReadyState
-        Dim Commonment As New Tools.Common()
+        Dim loCommon As New Tools.Common()
         Tools.Tracehelp.DebutTrace(Me.GetType.ToString, "Init")
         Try
             Try
                 ' Any failure here, including a missing container, is wrapped as
                 ' AU2x688004_Init_Error unless it is already a WindowsApplicationException.
-                My.Component.ApplicationManager.HtmlContainer.SetContentPath(Commonment.CombineUrl(Paths.BaseAnimatedAusUri, _
+                My.Component.ApplicationManager.HtmlContainer.SetContentPath(loCommon.CombineUrl(Paths.BaseAnimatedAusUri, _
                  Resources.GetStringValue("Var_AnimComp_Reference"), Resources.GetStringValue("HtmlContainer_FileName")))
             Catch ex As WindowsApplicationException
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Init")
@@ -130,7 +130,7 @@ Friend Class AU2x688004
 
         Finally
 
-            Commonment = Nothing
+            loCommon = Nothing
         End Try
         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Init")
         Return (MyBase.Init())

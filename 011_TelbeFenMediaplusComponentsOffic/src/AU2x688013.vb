@@ -102,13 +102,13 @@ Friend Class AU2x688013
             ' This URL must match the content path set in Init. Both are built from the same base
             ' URI, reference and file name.
             Dim url As String = commonComponent.CombineUrl(Paths.BaseAnimatedAusUri, New String() {Resources.GetStringValue("Var_AnimComp_Reference"), Resources.GetStringValue("HtmlContainer_FileName")})
-            Dim strFileheck As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.PreInit.IsHtmlFileExist(url, Resources)
+            Dim enuReady As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.PreInit.IsHtmlFileExist(url, Resources)
             ' If the file check fails, its state goes back to the caller unchanged. The container
             ' is then never created and the base PreInit is skipped.
-            If strFileheck.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+            If enuReady.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Every exit path ends the trace, so each DebutTrace gets a matching FinTrace.
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreInit")
-                Return strFileheck
+                Return enuReady
             End If
             ' The container is created here, gets its content in Init and is closed in
             ' TestComplete. That order has to hold.

@@ -80,7 +80,7 @@ Public Class Manager
     Protected Overrides Sub ShowApplication()
         MyBase.CurrentAU.ShowApplication()
 
-        Dim replase As DialogBox = Nothing
+        Dim myDialogBox As DialogBox = Nothing
 
         Select Case MyBase.CurrentAU.Id
             Case "4x6101"
@@ -88,7 +88,7 @@ Public Class Manager
                 Try
 
 
-                    replase = New DialogBox
+                    myDialogBox = New DialogBox
 
 
                     ' The ghost window is shown on its own thread, so its Show call does not run
@@ -107,7 +107,7 @@ Public Class Manager
                     ' this whole step runs only for unit 4x6101.
                     Dim hw As IntPtr = System.Diagnostics.Process.GetProcessById(My.Component.ApplicationManager.getProcess.Id).MainWindowHandle
 
-                    replase.setForeGroundHwnd(hw)
+                    myDialogBox.setForeGroundHwnd(hw)
 
                     ' Join blocks ShowApplication until the thread's delegate has returned, so
                     ' this method does not return while that thread is still running.
